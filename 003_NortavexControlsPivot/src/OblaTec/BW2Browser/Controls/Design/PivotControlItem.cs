@@ -1,0 +1,20 @@
+using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+using OblaTec.BW2Browser.Infos;
+
+namespace OblaTec.BW2Browser.Controls.Design {
+	/// <summary>
+	/// Design-time item that registers the pivot control's settings as editable properties for the
+	/// form designer.
+	/// </summary>
+	public class PivotControlItem : EditControlItem {
+		public const string PIVOT_XML_SETTINGS_PROPERTY_NAME = "PivotXmlSettings";
+		public const string CONTAINER_HAS_TABS_PROPERTY_NAME = "ContainerHasTabs";
+
+		protected override void OnCreate() {
+			// Both properties share order 0, so their relative order in the designer is not fixed
+			// by this value.
+			Properties.Add(PIVOT_XML_SETTINGS_PROPERTY_NAME, BusinessPropertyDataTypeEnum.Xml, translatable: true, contentType: PropertyInfo.ContentType.RuleEditor, propOrder: 0);
+			Properties.Add(CONTAINER_HAS_TABS_PROPERTY_NAME, BusinessPropertyDataTypeEnum.YesNo, translatable: true, contentType: PropertyInfo.ContentType.RuleEditor, propOrder: 0);
+		}
+	}
+}

@@ -1,0 +1,18 @@
+using OblaTec.BusinessSuite.Activities;
+using Nortavex.Business.Activities.Generation.GenerationStates;
+using Nortavex.Business.Activities.Generation.Templates;
+using Nortavex.BW2Client.Extensions;
+
+using OblaTec.BW2Browser.BusinessObjects;
+using Nortavex.Business.CRM.Activity.Templates;
+
+namespace Nortavex.Business.Activities.Generation.Generators
+{
+	/// <summary>
+	/// Tasks need nothing beyond the shared task and phone-call generation.
+	/// </summary>
+	public class GenerateTask : GenerateTaskPhoneCallActivity<TaskGenerationState, Task, TaskTemplate>
+    {
+
+    }
+}

@@ -1,0 +1,12 @@
+namespace Nortavex.Business.CRM.Activity
+{
+    /// <summary>
+    /// iCalendar METHOD values.
+    /// </summary>
+    public enum CalendarInvitationMethod
+    {
+        Request,
+        Reply,
+        Cancel
+    }
+}

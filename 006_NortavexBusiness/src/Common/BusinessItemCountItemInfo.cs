@@ -1,0 +1,8 @@
+namespace Nortavex.Business.Common
+{
+    internal class BusinessItemCountItemInfo
+    {
+        public BusinessItemCountInfo Info { get; set; }
+        public BusinessItemCountValueInfo Value { get; set; }
+    }
+}

@@ -1,0 +1,19 @@
+using System.Collections.Generic;
+using Nortavex.Business.Sales.Factories;
+using Nortavex.Services.Rentals;
+
+namespace Nortavex.Business.Sales.Rental
+{
+   /// <summary>
+   /// Decides which rental items are invoiced.
+   /// </summary>
+   public interface IRentalInvoicingStrategy
+   {
+      IReadOnlyList<RentalInvoicingItem> GetInvoiceItems();
+
+      /// <summary>
+      /// The items for a partial invoice, kept apart from the full invoice list.
+      /// </summary>
+      IReadOnlyList<RentalInvoicingItem> GetPartialInvoiceItems();
+   }
+}

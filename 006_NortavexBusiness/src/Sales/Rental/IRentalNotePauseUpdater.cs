@@ -1,0 +1,25 @@
+namespace Nortavex.Business.Sales.Rental
+{
+   using OblaTec.BW2Browser.Database;
+   using OblaTec.BusinessSuite.Sales.Rentals;
+   using Nortavex.Services.Rentals;
+
+   /// <summary>
+   /// Keeps pause interval changes and writes them to a script.
+   /// </summary>
+   public interface IRentalNotePauseUpdater
+   {
+      RentalPauseInterval RentalPauseInterval { get; }
+
+      void Create(RentalPauseInterval pauseInterval);
+
+      void Update(RentalPauseInterval pauseInterval);
+
+      void Delete(RentalPauseInterval pauseInterval);
+
+      /// <summary>
+      /// Changes are only held until this call writes them to the script.
+      /// </summary>
+      void SaveToDBScript(DBScript dbs);
+   }
+}

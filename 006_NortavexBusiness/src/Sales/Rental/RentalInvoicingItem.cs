@@ -1,0 +1,88 @@
+using System;
+using System.Runtime.CompilerServices;
+using OblaTec.BW2Browser;
+using OblaTec.BW2Browser.Attributes;
+using OblaTec.BW2Browser.BusinessObjects;
+using OblaTec.BW2Browser.Cache;
+using OblaTec.BW2Browser.Configuration;
+using OblaTec.BW2Browser.Database;
+using OblaTec.BW2Browser.DataTypes;
+using OblaTec.BW2Browser.Forms;
+using OblaTec.BW2Browser.Infos;
+using OblaTec.BW2Browser.JobEngine;
+using OblaTec.BW2Browser.Logging;
+using OblaTec.BW2Browser.Server;
+using OblaTec.BusinessSuite;
+using OblaTec.BusinessSuite.Enums;
+using Nortavex;
+using Nortavex.Business;
+using Nortavex.Business.Constants;
+using Nortavex.Business.Constants.CustomerServices.Dimensions;
+using Nortavex.Business.CustomerServices;
+using Nortavex.Business.CustomerServices.ArticleCheque;
+using Nortavex.Business.CustomerServices.Courier;
+using Nortavex.Business.CustomerServices.Doorman;
+using Nortavex.Business.CustomerServices.Electronics;
+using Nortavex.Business.CustomerServices.FixedPrice;
+using Nortavex.Business.CustomerServices.Forms;
+using Nortavex.Business.CustomerServices.Jobs;
+using Nortavex.Business.CustomerServices.Magnetic;
+using Nortavex.Business.CustomerServices.Rental;
+using Nortavex.Business.CustomerServices.Reporting;
+using Nortavex.Business.CustomerServices.Sales;
+using Nortavex.Business.CustomerServices.Service;
+using Nortavex.Business.CustomerServices.Services.Tasks;
+using Nortavex.Business.CustomerServices.Writeoff;
+using Nortavex.Business.CustomerWeb.PostalPackage.PickupPoint;
+using Nortavex.Extensions;
+using Nortavex.Diagnostics.Extensions;
+using Nortavex.Shared.Windows.BW2Browser;
+
+namespace Nortavex.Business.Sales.Rental
+{
+    /// <summary>
+    /// Value object for one invoicing line. Two items are equal when type, quantity, price and
+    /// discount all match, so it can serve as a set member or dictionary key.
+    /// </summary>
+    public class RentalInvoicingItem : System.IEquatable<RentalInvoicingItem>
+    {
+        public int ItemType { get; set; }
+        public decimal Quantity { get; set; }
+        public decimal? Price { get; set; }
+        public decimal? DiscountPercent { get; set; }
+
+        /// <summary>
+        /// A null Price or DiscountPercent equals only another null, under the nullable comparison
+        /// rules.
+        /// </summary>
+        public bool Equals(RentalInvoicingItem other)
+        {
+            return other != null
+                   && ItemType == other.ItemType
+                   && Quantity == other.Quantity
+                   && Price == other.Price
+                   && DiscountPercent == other.DiscountPercent;
+        }
+
+        public override bool Equals(object obj)
+        {
+            return Equals(obj as RentalInvoicingItem);
+        }
+
+        /// <summary>
+        /// Must stay consistent with Equals, so any field added there must be folded in here too. A
+        /// null price or discount adds nothing to the hash.
+        /// </summary>
+        public override int GetHashCode()
+        {
+            // Decimal hashes ignore trailing zeros, as decimal equality does, so 1.0 and 1.00 hash
+            // alike.
+            int itemHashCode = GetType().GetHashCode() ^ ItemType.GetHashCode() ^ Quantity.GetHashCode();
+            if (Price.HasValue)
+                itemHashCode ^= Price.Value.GetHashCode();
+            if (DiscountPercent.HasValue)
+                itemHashCode ^= DiscountPercent.Value.GetHashCode();
+            return itemHashCode;
+        }
+    }
+}

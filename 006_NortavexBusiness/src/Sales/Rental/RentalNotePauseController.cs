@@ -1,0 +1,196 @@
+using System;
+using System.Runtime.CompilerServices;
+using OblaTec.BW2Browser;
+using OblaTec.BW2Browser.Attributes;
+using OblaTec.BW2Browser.BusinessObjects;
+using OblaTec.BW2Browser.Cache;
+using OblaTec.BW2Browser.Configuration;
+using OblaTec.BW2Browser.Database;
+using OblaTec.BW2Browser.DataTypes;
+using OblaTec.BW2Browser.Forms;
+using OblaTec.BW2Browser.Infos;
+using OblaTec.BW2Browser.JobEngine;
+using OblaTec.BW2Browser.Logging;
+using OblaTec.BW2Browser.Server;
+using OblaTec.BusinessSuite;
+using OblaTec.BusinessSuite.Enums;
+using Nortavex;
+using Nortavex.Business;
+using Nortavex.Business.Constants;
+using Nortavex.Business.Constants.CustomerServices.Dimensions;
+using Nortavex.Business.CustomerServices;
+using Nortavex.Business.CustomerServices.ArticleCheque;
+using Nortavex.Business.CustomerServices.Courier;
+using Nortavex.Business.CustomerServices.Doorman;
+using Nortavex.Business.CustomerServices.Electronics;
+using Nortavex.Business.CustomerServices.FixedPrice;
+using Nortavex.Business.CustomerServices.Forms;
+using Nortavex.Business.CustomerServices.Jobs;
+using Nortavex.Business.CustomerServices.Magnetic;
+using Nortavex.Business.CustomerServices.Rental;
+using Nortavex.Business.CustomerServices.Reporting;
+using Nortavex.Business.CustomerServices.Sales;
+using Nortavex.Business.CustomerServices.Service;
+using Nortavex.Business.CustomerServices.Services.Tasks;
+using Nortavex.Business.CustomerServices.Writeoff;
+using Nortavex.Business.CustomerWeb.PostalPackage.PickupPoint;
+using Nortavex.Extensions;
+using Nortavex.Diagnostics.Extensions;
+using Nortavex.Shared.Windows.BW2Browser;
+using CustomerServiceObjects = Nortavex.Business.Constants.CustomerServices.Objects;
+
+namespace Nortavex.Business.Sales.Rental
+{
+    /// <summary>
+    /// Handles the menu commands of the TGRentalPauses grid on a rental note: creating, opening for
+    /// edit, and deleting pause periods.
+    /// </summary>
+    public class RentalNotePauseController : IRentalNotePauseController
+    {
+        private RentalNote rentalNote;
+
+        /// <summary>
+        /// Must be called before HandleControlEvent, because the handlers use rentalNote without a
+        /// null check.
+        /// </summary>
+        public void Init(RentalNote rentalNote)
+        {
+            this.rentalNote = rentalNote;
+        }
+
+        /// <summary>
+        /// Returns true when the event came from this grid and was one of the three menu items.
+        /// False lets other handlers take the event.
+        /// </summary>
+        public bool HandleControlEvent(Control sender, ControlEventArg e)
+        {
+            if (!string.Equals(sender.Name, "TGRentalPauses", StringComparison.InvariantCultureIgnoreCase))
+                return false;
+
+            if (string.Equals(e.Name, "MenuItem.NewItem", StringComparison.InvariantCultureIgnoreCase))
+            {
+                e.Handled = true;
+
+                // The note is saved first because RentalPause.OnBeforeSave refuses to run while
+                // the note still needs saving.
+                if (rentalNote.Save())
+                {
+                    var dateEnd = rentalNote.CreateTypedItem<RentalPauseDialog>(CustomerServiceObjects.RentalPauseDialog.Guid);
+                    // The dialog checks the chosen dates against this interval and throws if it is
+                    // empty.
+                    dateEnd.RentalInterval = rentalNote.RentalInterval;
+                    dateEnd.Properties["Runtime_DateStart"].Value = DateTime.Today;
+                    if (dateEnd.ShowDialog() == BusinessItem.BW2DialogResult.OK)
+                    {
+                        // The current lock is released so the note can be reopened with a locking
+                        // open style. The change is then written through that fresh copy.
+                        rentalNote.Unlock();
+                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.LockingItem);
+                        try
+                        {
+                            var pauseUpdate = new RentalNotePauseUpdater(item);
+                            // An open end is stored as the note's rent-in date. Id 0 marks a new
+                            // pause.
+                            pauseUpdate.Create(new RentalPauseInterval(new DateTimeInterval(dateEnd.StartDate, dateEnd.EndDate ?? item.RentInDate), item.ID, 0));
+                            
+                            item.UpdateRentalPause(pauseUpdate);
+                            item.SaveAndClose();
+                        }
+                        finally
+                        {
+                            // Runs even if saving throws, so the lock on the reopened note is not
+                            // left held.
+                            BusinessItem.CloseItemIfOpen(item);
+                        }
+                    }
+                }
+
+                return true;
+            }
+
+            if (string.Equals(e.Name, "MenuItem.DeleteItem", StringComparison.InvariantCultureIgnoreCase))
+            {
+                e.Handled = true;
+
+                if (rentalNote.Save())
+                {
+                    if (rentalNote.Ask(YesNoResult.Yes, "BW2ItemDeletePrompt", "BW2ItemDeleteTitle") == YesNoResult.Yes)
+                    {
+                        // Read before unlocking, while the grid selection is still the one the
+                        // user confirmed.
+                        var selectedItemId = sender.SelectedItemID;
+
+                        rentalNote.Unlock();
+
+                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.LockingItem);
+                        try
+                        {
+                            var pauseUpdate = new RentalNotePauseUpdater(item);
+                            // An empty interval together with the selected id makes the updater
+                            // delete that pause.
+                            pauseUpdate.Delete(new RentalPauseInterval(DateTimeInterval.Empty, item.ID, selectedItemId));
+
+                            item.UpdateRentalPause(pauseUpdate);
+                            item.SaveAndClose();
+                        }
+                        finally
+                        {
+                            BusinessItem.CloseItemIfOpen(item);
+                        }
+                    }
+                }
+
+                return true;
+            }
+
+            if (string.Equals(e.Name, "MenuItem.OpenItem", StringComparison.InvariantCultureIgnoreCase))
+            {
+                e.Handled = true;
+
+                if (rentalNote.Save())
+                {
+                    var selectedPauseId = sender.SelectedItemID;
+
+                    var dateEnd = rentalNote.CreateTypedItem<RentalPauseDialog>(CustomerServiceObjects.RentalPauseDialog.Guid);
+                    dateEnd.RentalInterval = rentalNote.RentalInterval;
+                    // Opened read-only only to prefill the dialog, and closed before the dialog is
+                    // shown.
+                    var pause = rentalNote.OpenTypedItem<RentalPause>(selectedPauseId, CustomerServiceObjects.RentalPause.Id, BusinessItem.OpenStyle.ReadOnly);
+                    try
+                    {
+                        dateEnd.Properties["Runtime_DateStart"].Value = pause.StartDate;
+                        dateEnd.Properties["Runtime_DateEnd"].Value = pause.EndDate;
+                    }
+                    finally
+                    {
+                        BusinessItem.CloseItemIfOpen(pause);
+                    }
+
+                    if (dateEnd.ShowDialog() == BusinessItem.BW2DialogResult.OK)
+                    {
+                        rentalNote.Unlock();
+
+                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.LockingItem);
+                        try
+                        {
+                            var pauseUpdate = new RentalNotePauseUpdater(item);
+                            // Keeps the selected pause id, so the updater edits that row instead
+                            // of creating a new one.
+                            pauseUpdate.Update(new RentalPauseInterval(new DateTimeInterval(dateEnd.StartDate, dateEnd.EndDate ?? item.RentInDate), item.ID, selectedPauseId));
+
+                            item.UpdateRentalPause(pauseUpdate);
+                            item.SaveAndClose();
+                        }
+                        finally
+                        {
+                            BusinessItem.CloseItemIfOpen(item);
+                        }
+                    }
+                }
+                return true;
+            }
+
+            return false;
+        }
+    }
+}

@@ -1,0 +1,60 @@
+using System.Runtime.CompilerServices;
+using OblaTec.BW2Browser;
+using OblaTec.BW2Browser.Attributes;
+using OblaTec.BW2Browser.BusinessObjects;
+using OblaTec.BW2Browser.Cache;
+using OblaTec.BW2Browser.Configuration;
+using OblaTec.BW2Browser.Database;
+using OblaTec.BW2Browser.DataTypes;
+using OblaTec.BW2Browser.Forms;
+using OblaTec.BW2Browser.Infos;
+using OblaTec.BW2Browser.JobEngine;
+using OblaTec.BW2Browser.Logging;
+using OblaTec.BW2Browser.Server;
+using OblaTec.BusinessSuite;
+using OblaTec.BusinessSuite.Enums;
+using Nortavex;
+using Nortavex.Business;
+using Nortavex.Business.Constants;
+using Nortavex.Business.Constants.CustomerServices.Dimensions;
+using Nortavex.Business.CustomerServices;
+using Nortavex.Business.CustomerServices.ArticleCheque;
+using Nortavex.Business.CustomerServices.Courier;
+using Nortavex.Business.CustomerServices.Doorman;
+using Nortavex.Business.CustomerServices.Electronics;
+using Nortavex.Business.CustomerServices.FixedPrice;
+using Nortavex.Business.CustomerServices.Forms;
+using Nortavex.Business.CustomerServices.Jobs;
+using Nortavex.Business.CustomerServices.Magnetic;
+using Nortavex.Business.CustomerServices.Rental;
+using Nortavex.Business.CustomerServices.Reporting;
+using Nortavex.Business.CustomerServices.Sales;
+using Nortavex.Business.CustomerServices.Service;
+using Nortavex.Business.CustomerServices.Services.Tasks;
+using Nortavex.Business.CustomerServices.Writeoff;
+using Nortavex.Business.CustomerWeb.PostalPackage.PickupPoint;
+using Nortavex.Extensions;
+using Nortavex.Diagnostics.Extensions;
+using Nortavex.Shared.Windows.BW2Browser;
+
+namespace Nortavex.Business.Sales.Rental
+{
+    /// <summary>
+    /// Hooks called while a rental note's start or finish is written to a DB script. Both bodies
+    /// are empty, so starting or finishing a rent adds nothing to the script from this class.
+    /// </summary>
+    public class RentalNoteStatusEventService : IRentalNoteStatusEventService
+    {
+        /// <summary>
+        /// Receives the script being built and the note data in source. Any statement added must go
+        /// to dbs so it runs in the same save.
+        /// </summary>
+        public void OnRentFinishedToDBScript(DBScript dbs, RentalNoteStatusEventSource source)
+        {
+        }
+
+        public void OnRentStartedToDBScript(DBScript dbs, RentalNoteStatusEventSource source)
+        {
+        }
+    }
+}

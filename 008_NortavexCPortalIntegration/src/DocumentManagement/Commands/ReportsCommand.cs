@@ -1,0 +1,31 @@
+using OblaTec.BW2Browser;
+using OblaTec.BW2Browser.DataService;
+using Nortavex.Business;
+
+namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
+{
+    /// <summary>
+    /// Reports menu for documents. Its child actions are the reports registered for the document
+    /// object.
+    /// </summary>
+    public class ReportsCommand : BaseCommand
+    {
+        private readonly IReportActionService reportActionService = ContainerFactory.GetItem<IReportActionService>();
+        public ReportsCommand(DocumentOperations operations)
+        {
+            Key =   "ReportsMenu";
+            CaptionKey = "Reports";
+            PictureKey = "sysreportsreport";
+            ChildActionsData = reportActionService.GetReportActionsData(new[] { Constants.DocumentManagement.Objects.Document.Id });
+            
+            // With no reports the menu is disabled whatever the permissions are, and the early
+            // return skips the permission check.
+            if (this.ChildActionsData.Count == 0)
+            {
+                Enabled = false;
+                return;
+            }
+            Enabled = operations.HasFlag(DocumentOperations.View);
+        }
+    }
+}

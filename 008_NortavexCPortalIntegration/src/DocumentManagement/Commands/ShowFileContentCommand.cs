@@ -1,0 +1,47 @@
+using OblaTec.BW2Browser;
+using System.Threading.Tasks;
+using Nortavex.Business.CRM.Documents.Connector;
+using Nortavex.Business.Interfaces;
+using Nortavex.CPortalIntegration.DocumentManagement.Models;
+using Nortavex.CPortalIntegration.DocumentManagement.Services;
+
+namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
+{
+    /// <summary>
+    /// Opens a read-only local copy for viewing. Unlike Edit, it does not check the document out.
+    /// </summary>
+    public class ShowFileContentCommand : BaseCommand
+    {
+        private readonly DocumentModel document;
+        private readonly Portal portal;
+        private readonly ITranslationService translationService;
+
+        public ShowFileContentCommand(DocumentOperations documentOperations)
+        {
+            Key = "ViewDocument";
+            CaptionKey = "FileOpenCopy";
+            PictureKey = "genpreview";
+            Tooltip = "FileOpenCopy";
+            VisibilityModes = CommandVisibilityModes.FormActions | CommandVisibilityModes.FormToolbar | CommandVisibilityModes.ContextMenu | CommandVisibilityModes.Ribbon;
+            // Requires EditData, not ViewData, even though it only views.
+            Enabled = documentOperations.HasFlag(DocumentOperations.EditData);
+            Level = 2;
+        }
+
+        public ShowFileContentCommand(Portal portal, DocumentModel document)
+            : this(document.Operations)
+        {
+            this.portal = portal;
+            this.document = document;
+            this.translationService = ContainerFactory.GetItem<ITranslationService>(null);
+        }
+
+        public override async Task Execute(CommandExecutionParameters executionParameters)
+        {
+            FileHelper.CheckAccess(document.DisplayFilename, portal, translationService);
+
+            var localCopyFile = await ContainerFactory.GetItem<FileService>(null).GetCopy(document, executionParameters.CancellationToken);
+            FileHelper.OpenDocumentForView(localCopyFile, portal, document.IsSerialLetter());
+        }
+    }
+}

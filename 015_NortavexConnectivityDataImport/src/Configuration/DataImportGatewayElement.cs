@@ -1,0 +1,13 @@
+using System.Configuration;
+
+namespace Nortavex.Connectivity.DataImport.Configuration
+{
+    /// <summary>
+    /// It adds no attributes of its own; it only gives the gateways collection its own element
+    /// type.
+    /// </summary>
+    public class DataImportGatewayElement : DataImportElement
+    {
+        
+    }
+}

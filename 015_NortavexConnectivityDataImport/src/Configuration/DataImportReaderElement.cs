@@ -1,0 +1,11 @@
+using System.Configuration;
+
+namespace Nortavex.Connectivity.DataImport.Configuration
+{
+    /// <summary>
+    /// It adds no attributes of its own; it only gives the readers collection its own element type.
+    /// </summary>
+    public class DataImportReaderElement : DataImportElement
+    {
+    }
+}

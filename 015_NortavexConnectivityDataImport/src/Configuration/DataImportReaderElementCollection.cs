@@ -1,0 +1,11 @@
+using System.Configuration;
+
+namespace Nortavex.Connectivity.DataImport.Configuration
+{
+    /// <summary>
+    /// This collection holds reader elements, keyed the same way as the generic base collection.
+    /// </summary>
+    public class DataImportReaderElementCollection : DataImportElementCollection<DataImportReaderElement>
+    {
+    }
+}

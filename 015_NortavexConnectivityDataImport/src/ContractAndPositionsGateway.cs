@@ -1,0 +1,15 @@
+using OblaTec.BW2Browser;
+
+namespace Nortavex.Connectivity.DataImport
+{
+    public class ContractAndPositionsGateway : SalesDocumentAndPositionAndPositionsGateway, IGateway
+    {
+        public ContractAndPositionsGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
+            : base(p, config, resolver, itemResolver)
+        {
+            // Sets the business object of the imported documents. This must run after the base
+            // constructor, which does not set it.
+            m_BOGUID = "e90fcafb-d9c3-4dd9-b7ba-af73799dece6";
+        }
+    }
+}

@@ -1,0 +1,35 @@
+using System;
+using OblaTec.BW2Browser;
+using OblaTec.BW2Browser.Database;
+using OblaTec.BW2Browser.BusinessObjects;
+using OblaTec.BW2Browser.Infos;
+using OblaTec.BW2Browser.Portal;
+using OblaTec.BW2Browser.Portal.BusinessLogic;
+using OblaTec.BW2Browser.Remoting.Client;
+using OblaTec.BW2Browser.Queries;
+using OblaTec.BW2Browser.Scripting;
+using OblaTec.BW2Browser.Tools;
+using System.Windows.Forms;
+using Nortavex.Shared;
+using Nortavex.Business.Constants;
+using Nortavex.Business.Constants.DocumentDeliveryFile;
+using OblaTec.BusinessSuite;
+using OblaTec.BusinessSuite.SharedClasses;
+using Nortavex.BusinessExtensions.Business;
+
+namespace Nortavex.Connectivity.DataImport
+{
+    public class ProductReferencesGateway : Gateway
+    {
+        public ProductReferencesGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
+            : base(p, config, resolver, itemResolver)
+        {
+            if (config.Option != ImportOption.CreateAlways)
+            {
+                throw new ArgumentException(String.Format("Unsupported option [{0}]. Supported: [CreateAlways]", config.Option));
+            }
+
+            this.m_BOGUID = Products.Objects.ProductReference.Guid;
+        }
+    }
+}

@@ -1,0 +1,15 @@
+using OblaTec.BW2Browser;
+
+namespace Nortavex.Connectivity.DataImport
+{
+    public class SalesDeliveryNoteAndPositionsGateway : SalesDocumentAndPositionAndPositionsGateway, IGateway
+    {
+        public SalesDeliveryNoteAndPositionsGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
+            : base(p, config, resolver, itemResolver)
+        {
+            // Sets the business object of the imported documents. This must run after the base
+            // constructor, which does not set it.
+            m_BOGUID = "4bf5a123-8cee-46fa-b135-6c2ea558c3fc";
+        }
+    }
+}

@@ -1,0 +1,14 @@
+Namespace Financials.Creditors
+    Public Class AdditionalCost
+        Inherits CreditorDocumentBase
+
+        Protected Overrides Function CheckFinancialAccountCurrencyIsValid() As Boolean
+            Return True
+        End Function
+
+        Protected Overrides Function IsBankAccountSecurityCheckRequired() As Boolean
+            Return False
+        End Function
+
+    End Class
+End Namespace

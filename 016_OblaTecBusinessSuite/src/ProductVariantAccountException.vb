@@ -1,0 +1,42 @@
+Public Class ProductVariantAccountException
+	Inherits BW2Browser.BusinessObjects.BW2CancelledException
+
+#Region "Property"
+	Private target As Accounts.Target
+
+#End Region
+
+#Region "Override Property"
+	''' <summary>
+	''' Returns a caption key chosen by the constructor's target; a target other than Supplier or
+	''' Customer leaves the title as Nothing.
+	''' </summary>
+	Public Overrides ReadOnly Property Title() As String
+		Get
+			Select Case target
+				Case Accounts.Target.Supplier
+					Return "AccountIsAlreadySelectedAsSupplierTitle"
+				Case Accounts.Target.Customer
+					Return "AccountIsAlreadySelectedAsCustomerTitle"
+			End Select
+		End Get
+	End Property
+
+	Public Overrides ReadOnly Property IsExclamation() As Boolean
+		Get
+			Return True
+		End Get
+	End Property
+
+#End Region
+
+#Region "Constructor"
+	Public Sub New(ByVal msg As String, ByVal target As Accounts.Target)
+		MyBase.New(msg, Nothing)
+		Me.target = target
+	End Sub
+
+#End Region
+
+
+End Class

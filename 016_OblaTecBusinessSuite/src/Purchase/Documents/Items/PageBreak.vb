@@ -1,0 +1,8 @@
+Namespace Purchase.Documents.Items
+''' <summary>
+''' Purchase page-break line; all behaviour comes from PageBreakBase.
+''' </summary>
+Public Class PageBreak
+    Inherits SalesPurchaseBase.Documents.Items.PageBreakBase
+End Class
+End Namespace

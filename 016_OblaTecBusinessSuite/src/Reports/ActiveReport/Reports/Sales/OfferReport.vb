@@ -1,0 +1,17 @@
+Imports OblaTec.BusinessSuite.Reports.ActiveReport
+
+
+
+
+Namespace Reports.ActiveReport.Reports.Sales
+''' <summary>
+''' Quote layout; all behaviour comes from DocumentAndDocumentItemBaseReport.
+''' </summary>
+Public Class OfferReport
+  Inherits DocumentAndDocumentItemBaseReport
+
+  Public Sub New(ByVal R As ReportEngine)
+    MyBase.New(R)
+  End Sub
+End Class
+End Namespace

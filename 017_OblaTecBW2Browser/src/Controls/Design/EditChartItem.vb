@@ -1,0 +1,156 @@
+Imports OblaTec.BW2Browser.Tools
+Namespace Controls.Design
+''' <summary>
+''' Design-time settings of a chart: style, series query parts, column and series appearance, axis,
+''' time scale, title and toolbar options.
+''' </summary>
+Public Class EditChartItem
+    Inherits EditControlItem
+
+    Protected Overrides Sub OnCreate()
+        ' Style holds one of the integer keys from GetStyleList, 0 or 1.
+        Properties.Add("Style", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties("Style").ListItems = GetStyleList()
+        Properties.Add("liChartSeries", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+
+        ' Eigenschaften vom Typ Chart.Series
+
+        'Query to retrieve Series
+        Properties.Add("ChartSQLSelect", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartSQLWhere", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartSQLGroupBy", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartSQLHaving", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartSQLOrderBy", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+
+        Properties.Add("ChartColumnType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartColumnCaptionKey", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartColumnValueFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartColumnTransFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartColumnRelatedColumns", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartSerieCaptionKey", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartEnabled", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+
+        Properties.Add("liChartRenderer", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("liChartInscr", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartLineWidth", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartSerieLegendVisible", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+
+        Properties.Add("liChartColorPalette", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTransparencyValue", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+
+        ' Eigenschaften vom Typ ChartAxes.Axis
+
+        Properties.Add("ChartAxisVisible", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartAxisMajorGridlines", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartAxisAutomatic", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartAxisAutoFrom0", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartAxisMax", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartAxisMin", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartAxisType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        ' Each list is attached right after its Add, since Properties.Item needs the entry to
+        ' exist first.
+        Properties.Item("ChartAxisType").ListItems = GetAxisTypeList()
+
+        ' Eigenschaften vom Typ Chart.TimeScale
+
+        Properties.Add("TimeScaleAxisValueFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Item("TimeScaleAxisValueFormat").ListItems = GetDateFormatList()
+
+        Properties.Add("TimeScaleLegendSQL", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("TimeScaleLegendValueFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Item("TimeScaleLegendValueFormat").ListItems = GetTransFormatList()
+
+        Properties.Add("ChartTitle", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTitleFontSize", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("liChartTitleFontStyle", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("liChartTitleFontFamily", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+
+        Properties.Add("ChartTBVisible", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTBHidePageSeries", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTBHidePageAxis", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTBHidePageCommon", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTBHideSubContainerLegend", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTBHideSubContainerColorPalette", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTBHideSubContainerRenderer", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTBShowFilters", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+
+    End Sub
+
+    ''' <summary>
+    ''' Marks the series query fields as SQL for the editor after the base layout has run. Each name
+    ''' is checked first, so a layout without one of these controls is skipped rather than looked up
+    ''' by a missing key.
+    ''' </summary>
+    Protected Overrides Sub OnLayout()
+        MyBase.OnLayout()
+        If Host.ControlNames.ContainsKey("ChartSerieSelect") Then
+            Host.Item("ChartSerieSelect").ContainsSQL = True
+        End If
+        If Host.ControlNames.ContainsKey("ChartSerieWhere") Then
+            Host.Item("ChartSerieWhere").ContainsSQL = True
+        End If
+        If Host.ControlNames.ContainsKey("ChartSerieGroupBy") Then
+            Host.Item("ChartSerieGroupBy").ContainsSQL = True
+        End If
+        If Host.ControlNames.ContainsKey("ChartSerieHaving") Then
+            Host.Item("ChartSerieHaving").ContainsSQL = True
+        End If
+        If Host.ControlNames.ContainsKey("ChartSerieOrderBy") Then
+            Host.Item("ChartSerieOrderBy").ContainsSQL = True
+        End If
+
+    End Sub
+
+    Private Function GetTransFormatList() As Tools.ListItems
+        Dim Return1 As New ListItems(False)
+
+        ' Key and display text are identical, so the stored value is exactly the text the user
+        ' picks.
+        Return1.Add("Short", "Short")
+        Return1.Add("Medium", "Medium")
+        Return1.Add("Long", "Long")
+        Return Return1
+    End Function
+
+    Private Function GetDateFormatList() As Tools.ListItems
+        Dim Return1 As New ListItems(False)
+
+        ' The empty first entry keeps a blank choice in the list.
+        Return1.Add("", "")
+        ' Custom patterns sit next to the named formats; each is stored as the same text it shows.
+        Return1.Add("ddd dd.MM.yyyy", "ddd dd.MM.yyyy")
+        Return1.Add("ddd dd.MM.yyyy HH:mm", "ddd dd.MM.yyyy HH:mm")
+        Return1.Add("Short Date", "Short Date")
+        Return1.Add("Medium Date", "Medium Date")
+        Return1.Add("Long Date", "Long Date")
+        Return1.Add("General Date", "General Date")
+        Return1.Add("Short Time", "Short Time")
+        Return1.Add("Medium Time", "Medium Time")
+        Return1.Add("Long Time", "Long Time")
+        Return Return1
+    End Function
+
+    Private Function GetStyleList() As Tools.ListItems
+        Dim Return1 As New ListItems(True)
+        ' The keys are literals and do not follow the enum's numeric values; only the display
+        ' names come from Chart.Style.
+        Return1.Add(0, Chart.Style.Normal.ToString)
+        Return1.Add(1, Chart.Style.TimeScale.ToString)
+        Return Return1
+    End Function
+
+    Private Function GetAxisTypeList() As Tools.ListItems
+        Dim Return1 As New ListItems(True)
+        ' Keys do not follow display order: the list shows Day, Week, WorkWeek, Month, Year with
+        ' keys 2, 3, 6, 4, 5. Moving a line changes only the order shown, while changing a key
+        ' changes the stored value.
+        Return1.Add(2, ChartAxes.Axis.X.Type.Day.ToString)
+        Return1.Add(3, ChartAxes.Axis.X.Type.Week.ToString)
+        Return1.Add(6, ChartAxes.Axis.X.Type.WorkWeek.ToString)
+        Return1.Add(4, ChartAxes.Axis.X.Type.Month.ToString)
+        Return1.Add(5, ChartAxes.Axis.X.Type.Year.ToString)
+        Return Return1
+    End Function
+
+End Class
+End Namespace

@@ -1,0 +1,37 @@
+Namespace Forms
+''' <summary>
+''' Event argument for a splitter state change. Position and State are kept in the Item store.
+''' </summary>
+Public Class SplitterStateChanging
+
+    Inherits OblaTec.BW2Browser.Forms.ControlEventArg
+
+#Region "Constructor"
+    Public Sub New(ByVal isVerticalSplitter As Boolean, ByVal position As Integer, ByVal state As OblaTec.BW2Browser.Controls.SplitterState)
+        ' The event name encodes the orientation.
+        MyBase.New(IIf(isVerticalSplitter, "VerticalSplitter", "HorizontalSplitter").ToString, Nothing)
+        Me.Item("Position") = position
+        Me.Item("State") = state
+    End Sub
+#End Region
+
+
+    Public Property Position() As OblaTec.BW2Browser.Tools.Table
+        Get
+            Return Me.Item("Position")
+        End Get
+        Set(ByVal Value As OblaTec.BW2Browser.Tools.Table)
+            Me.Item("Position") = Value
+        End Set
+    End Property
+
+    Public Property State() As OblaTec.BW2Browser.Tools.Table
+        Get
+            Return Me.Item("State")
+        End Get
+        Set(ByVal Value As OblaTec.BW2Browser.Tools.Table)
+            Me.Item("State") = Value
+        End Set
+    End Property
+End Class
+End Namespace

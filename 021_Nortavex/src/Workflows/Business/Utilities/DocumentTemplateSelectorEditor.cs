@@ -1,0 +1,45 @@
+using System.Activities.Presentation.PropertyEditing;
+
+using Nortavex.Workflows.Controls;
+using Nortavex.Shared.Classes;
+
+using OblaTec.BW2Browser;
+using OblaTec.BW2Browser.BusinessObjects;
+
+namespace Nortavex.Workflows.Business.Utilities
+{
+    /// <summary>
+    /// Property editor for template selectors used for word documents
+    /// </summary>
+    public class DocumentTemplateSelectorEditor : TemplateSelectorEditor
+    {
+        #region Constructors
+
+
+        #endregion
+
+        #region Properties
+
+        /// <summary>
+        /// Limits the offered selectors to those whose business object matches this GUID. The base
+        /// rule, when present, is kept and joined with AND.
+        /// </summary>
+        protected override string ValidationRuleSQL
+        {
+            get
+            {
+                string retval = "";
+                if (base.ValidationRuleSQL != "")
+                {
+                    retval = base.ValidationRuleSQL + " AND ";
+                }
+                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID("856ead91-d193-4b17-84af-c4c1a2d47c62") + ")";
+
+                return retval;
+            }
+        }
+
+        #endregion
+    }
+
+}

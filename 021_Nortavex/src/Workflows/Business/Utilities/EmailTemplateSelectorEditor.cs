@@ -1,0 +1,45 @@
+using System.Activities.Presentation.PropertyEditing;
+
+using Nortavex.Workflows.Controls;
+using Nortavex.Shared.Classes;
+
+using OblaTec.BW2Browser;
+using OblaTec.BW2Browser.BusinessObjects;
+
+namespace Nortavex.Workflows.Business.Utilities
+{
+    /// <summary>
+    /// Property editor for template selectors used for emails
+    /// </summary>
+    public class EmailTemplateSelectorEditor : TemplateSelectorEditor
+    {
+        #region Constructors
+
+
+        #endregion
+
+        #region Properties
+
+        /// <summary>
+        /// Limits the offered selectors to those whose business object matches this GUID. The base
+        /// rule, when present, is kept and joined with AND.
+        /// </summary>
+        protected override string ValidationRuleSQL
+        {
+            get
+            {
+                string retval = "";
+                if (base.ValidationRuleSQL != "")
+                {
+                    retval = base.ValidationRuleSQL + " AND ";
+                }
+                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID("4ee4a6b2-b419-4e94-85c0-210d7c367d40") + ")";
+
+                return retval;
+            }
+        }
+
+        #endregion
+    }
+
+}

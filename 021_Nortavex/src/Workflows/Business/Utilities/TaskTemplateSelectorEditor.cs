@@ -1,0 +1,46 @@
+using System.Activities.Presentation.PropertyEditing;
+
+using Nortavex.Workflows.Controls;
+using Nortavex.Shared.Classes;
+
+using OblaTec.BW2Browser;
+
+namespace Nortavex.Workflows.Business.Utilities
+{
+    /// <summary>
+    /// Property editor for template selectors used for task
+    /// </summary>
+    public class TaskTemplateSelectorEditor : TemplateSelectorEditor
+    {
+        #region Constructors
+
+
+        #endregion
+
+        #region Properties
+
+        /// <summary>
+        /// Adds a filter to the base rule so only task selectors are offered. The base rule is
+        /// joined with AND only when it is not empty.
+        /// </summary>
+        protected override string ValidationRuleSQL
+        {
+            get
+            {
+                string retval = "";
+                if(base.ValidationRuleSQL != "")
+                {
+                    retval = base.ValidationRuleSQL + " AND ";
+                }
+                // The selector's business object id is resolved from a fixed GUID each time the
+                // rule is read.
+                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID("b98370f2-107e-4d80-a866-9d86a7920385") + ")";
+
+                return retval;
+            }
+        }
+
+        #endregion
+    }
+
+}

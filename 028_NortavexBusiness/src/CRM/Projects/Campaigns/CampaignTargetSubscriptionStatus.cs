@@ -1,0 +1,28 @@
+namespace Nortavex.Business.CRM.Projects.Campaigns
+{
+    /// <summary>
+    /// Do not change the values, think about migrating them to database too.
+    /// </summary>
+    public enum CampaignTargetSubscriptionStatus
+    {
+        /// <summary>
+        /// The subscriber is on mailing list (and he gets the campaigns).
+        /// </summary>
+        SubscriptionConfirmed = 0,
+
+        /// <summary>
+        /// The subscriber clicked the subscription link in email, but has not yet confirmed it.
+        /// </summary>
+        SubscriptionPending,
+
+        /// <summary>
+        /// The subscriber is finally unsubscribed and does not get any emails.
+        /// </summary>
+        CancellationConfirmed,
+
+        /// <summary>
+        /// The subscriber clicked the unsubscribe link in email, but has not yet confirmed it.
+        /// </summary>
+        CancellationPending
+    }
+}

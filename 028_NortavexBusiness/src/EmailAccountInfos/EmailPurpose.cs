@@ -1,0 +1,12 @@
+namespace Nortavex.Business.EmailAccountInfos
+{
+    public enum EmailPurpose : byte
+    {
+        /// <summary>
+        /// The purpose of the email decides which account data applies to it.
+        /// </summary>
+        NewEmail,
+        ForwardAndReply,
+        Readonly
+    }
+}

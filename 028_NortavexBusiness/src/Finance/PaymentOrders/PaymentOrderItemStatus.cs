@@ -1,0 +1,15 @@
+namespace Nortavex.Business.Finance.PaymentOrders
+{
+    // ReSharper disable once InconsistentNaming
+    public enum PaymentOrderItemStatus
+    {
+        /// <summary>
+        /// Failed is 0, the default value; the values are explicit and should stay stable.
+        /// </summary>
+        Failed = 0,
+        Processing = 1,
+        Successful = 2,
+        FailedAndConfirmed = 3,
+        SuccessfulAndConfirmed = 4
+    }
+}

@@ -1,0 +1,12 @@
+namespace Nortavex.Business.Finance.PaymentOrders
+{
+    /// <summary>
+    /// Byte-backed; NotFound and Interrupted are distinct failure outcomes.
+    /// </summary>
+    public enum StatusReportProcessingStatus : byte
+    {
+        Completed,
+        NotFound,
+        Interrupted
+    }
+}

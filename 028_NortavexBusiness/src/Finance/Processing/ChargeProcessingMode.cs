@@ -1,0 +1,11 @@
+namespace Nortavex.Business.Finance.Processing
+{
+    public enum ChargeProcessingMode
+    {
+        /// <summary>
+        /// Chooses between booking charges collectively and booking them per transaction.
+        /// </summary>
+        CollectiveTransaction,
+        SingleTransation
+    }
+}

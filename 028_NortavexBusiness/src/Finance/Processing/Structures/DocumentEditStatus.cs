@@ -1,0 +1,13 @@
+namespace Nortavex.Business.Finance.Processing.Structures
+{
+    public enum DocumentEditStatus : byte
+    {
+        /// <summary>
+        /// Byte-backed; InProcess is 0, the default value.
+        /// </summary>
+        InProcess,
+        Released,
+        Checking,
+        Closed,
+    }
+}

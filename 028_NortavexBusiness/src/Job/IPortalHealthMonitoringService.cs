@@ -1,0 +1,10 @@
+namespace Nortavex.Business.Job
+{
+    public interface IPortalHealthMonitoringService
+    {
+        /// <summary>
+        /// Returns a boolean health result.
+        /// </summary>
+        bool Execute();
+    }
+}

@@ -1,0 +1,14 @@
+namespace Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind
+{
+    /// <summary>
+    /// Values follow declaration order, so inserting a member shifts every value after it.
+    /// </summary>
+    public enum MyOpportunityStatusFilter
+    {
+        Suspected,
+        Analysis,
+        Offer,
+        Postponed,
+        Completed
+    }
+}

@@ -1,0 +1,16 @@
+namespace Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind
+{
+    /// <summary>
+    /// Values follow declaration order, so inserting a member shifts every value after it.
+    /// </summary>
+    public enum ServiceOrdersStateWidgetFilter
+    {
+        NotClassified,
+        NotStarted,
+        InProcess,
+        Rejected,
+        Deferred,
+        WaitingForCompletion,
+        Closed,
+    }
+}

@@ -1,0 +1,6 @@
+using DevExpress.XtraGrid.Views.Grid;
+using DevExpress.XtraNavBar;
+
+namespace Nortavex.Controls.Explorer
+{
+}

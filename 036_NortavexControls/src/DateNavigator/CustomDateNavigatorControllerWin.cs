@@ -1,0 +1,59 @@
+using DevExpress.Utils;
+using DevExpress.XtraScheduler;
+using DevExpress.XtraScheduler.Native;
+using System;
+using System.Globalization;
+
+namespace Nortavex.Controls.DateNavigator
+{
+    public class CustomDateNavigatorControllerWin : DateNavigatorControllerWin
+    {
+        public CustomDateNavigatorControllerWin(IDateNavigatorControllerOwner owner) : base(owner)
+        {
+        }
+
+        public TimeInterval GetInterval()
+        {
+            return GetVisibleInterval();
+        }
+
+
+        /// <summary>
+        /// Keeps the scheduler's current view instead of switching it to match the number of
+        /// selected days.
+        /// </summary>
+        protected override SchedulerViewType CalculateNewViewType(DayIntervalCollection selectedDays)
+        {
+
+            return SchedulerControl.ActiveViewType;
+        }
+
+        /// <summary>
+        /// In month view a selection from 10 to 12 March becomes 1 March plus 31 days, ending at
+        /// midnight 1 April.
+        /// </summary>
+        protected override DayIntervalCollection CreateSelectedDaysCollection()
+        {
+            if (SchedulerControl.ActiveViewType != SchedulerViewType.Month)
+            {
+                return base.CreateSelectedDaysCollection();
+            }
+
+            // in month view the selection is replaced by the whole month of its start date
+
+            DayIntervalCollection copyOfSelection = base.CreateSelectedDaysCollection();
+
+            var d1 = new DateTime(copyOfSelection.Start.Year, copyOfSelection.Start.Month, 1);
+            // Uses the current UI culture's calendar, while the start date is built with the
+            // Gregorian DateTime constructor.
+            int numberOfDaysInMonth = CultureInfo.CurrentUICulture.Calendar.GetDaysInMonth(copyOfSelection.Start.Year, copyOfSelection.Start.Month);
+            var d2 = new TimeInterval(d1, TimeSpan.FromDays(numberOfDaysInMonth)) ;
+
+            copyOfSelection.Clear();
+            copyOfSelection.Add(d2);
+            return copyOfSelection;
+
+        }
+
+    }
+}

@@ -1,0 +1,32 @@
+using OblaTec.SolmeTia.Forms;
+
+namespace Nortavex.Controls
+{
+    /// <summary>
+    /// Event argument carrying the name of the column the filter uses for IDs.
+    /// </summary>
+    public abstract class OnFilterIDColumnBase : ControlEventArg
+    {
+        public OnFilterIDColumnBase() : base("OnFilterIDColumn") { }
+
+        public string FilterIDColumn
+        {
+            get { return System.Convert.ToString(get_Argument("FilterIDColumn")); }
+            set { set_Argument("FilterIDColumn", value); }
+        }
+    }
+
+    /// <summary>
+    /// Unlike its neighbours this class is not abstract and can be created directly.
+    /// </summary>
+    public class OnFilterKeysBase : ControlEventArg
+    {
+        public OnFilterKeysBase() : base("OnFilterKeys") { }
+
+        public string FilterKeys
+        {
+            get { return System.Convert.ToString(get_Argument("FilterKeys")); }
+            set { set_Argument("FilterKeys", value); }
+        }
+    }
+}

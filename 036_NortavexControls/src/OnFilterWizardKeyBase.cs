@@ -1,0 +1,19 @@
+using OblaTec.SolmeTia.Forms;
+using System;
+
+namespace Nortavex.Controls
+{
+    /// <summary>
+    /// Convert.ToString turns a missing null argument into an empty string.
+    /// </summary>
+    public abstract class OnFilterWizardKeyBase : ControlEventArg
+    {
+        public OnFilterWizardKeyBase() : base("OnFilterWizardKey") { }
+
+        public string FilterWizardKey
+        {
+            get { return Convert.ToString(get_Argument("FilterWizardKey")); }
+            set { set_Argument("FilterWizardKey", value); }
+        }
+    }
+}

@@ -1,0 +1,16 @@
+using Newtonsoft.Json;
+using System;
+using Nortavex.WS.Contracts.PrimeUpdateInfo;
+
+namespace Nortavex.PrimeUpdate.Services.HotFix
+{
+    /// <summary>
+    /// Request data for a hotfix: item files to import and Distributive.
+    /// </summary>
+    [Serializable]
+    public class HotFixUpdateDataInfo: UpdateDataInfo
+    {
+        public string[] ItemFileNames { get; set; }
+        public string Distributive { get; set; }
+    }
+}
