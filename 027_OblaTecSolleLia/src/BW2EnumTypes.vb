@@ -1,3 +1,4 @@
+Namespace Global.OblaTec.BW2Global
 ''' <summary>
 ''' Fixed codes stay below &amp;H200. From &amp;H200 to &amp;H87FF the Custom and Service ranges
 ''' follow each other with no gap, and each range ends at its own Last member.
@@ -198,4 +199,5 @@ Namespace Security
         SHA1
     End Enum
 
+End Namespace
 End Namespace

@@ -1,6 +1,7 @@
 Imports System
 Imports System.Collections
 Imports System.IO
+Namespace Global.OblaTec.BW2Global
 
 ''' <summary>
 ''' Licence terms plus a tagged binary layout used both for signing and for storage. Serialize and
@@ -380,3 +381,4 @@ Public Class LicenseInfo
 #End Region
 
 End Class
+End Namespace

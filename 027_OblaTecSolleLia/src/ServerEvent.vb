@@ -1,4 +1,5 @@
 Imports System.IO
+Namespace Global.OblaTec.BW2Global
 
 Public Structure ServerEvent
     Public ServerEvent_ID As Long
@@ -71,3 +72,4 @@ Public Structure ServerEvent
         ServerEvent_Data = r.ReadString()
     End Sub
 End Structure
+End Namespace

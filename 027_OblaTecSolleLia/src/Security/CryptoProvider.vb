@@ -3,6 +3,7 @@ Imports System.Text
 Imports System.Security.Cryptography
 Imports System.IO
 Imports System.IO.Compression
+Namespace Global.OblaTec.BW2Global
 
 Namespace Security
 <System.Diagnostics.DebuggerStepThrough()> _
@@ -782,4 +783,5 @@ safety:
     End Function
 
 End Class
+End Namespace
 End Namespace

@@ -1,4 +1,5 @@
 Imports System.IO
+Namespace Global.OblaTec.BW2Global
 
 Namespace Transport
 Public Class Converter
@@ -108,4 +109,5 @@ Public Class Converter
     End Function
 
 End Class
+End Namespace
 End Namespace

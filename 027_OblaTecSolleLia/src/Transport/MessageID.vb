@@ -1,3 +1,4 @@
+Namespace Global.OblaTec.BW2Global
 Namespace Transport
 ''' <summary>
 ''' Stored as Byte, so every identifier must fit in 0 to 255.
@@ -15,4 +16,5 @@ Public Enum MessageID As Byte
     AuthenticateMessageID = 40
     ReguestChallenge = 50
 End Enum
+End Namespace
 End Namespace
