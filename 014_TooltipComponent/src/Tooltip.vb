@@ -1,5 +1,6 @@
 Imports System.Drawing
 Imports System.Windows.Forms
+Imports Cursor = System.Windows.Forms.Cursor
 
 Imports TooltipComponent.Panels.Caption
 Imports TooltipComponent.Panels.Text
