@@ -22,7 +22,8 @@ namespace Nortavex.Accounts.Search
   {
 
     #region private members
-    private string m_SearchURL = "http://tel.search.ch/api/?";
+    // The SEARCHCH_API_URL environment variable, when set, replaces the service address.
+    private string m_SearchURL = Environment.GetEnvironmentVariable("SEARCHCH_API_URL") ?? "http://tel.search.ch/api/?";
     private string m_SearchAPIKey;
     private XDocument m_XmlResponse;
     #endregion

@@ -1,0 +1,8 @@
+using System.Collections.Generic;
+
+namespace Nortavex.WS.Entities
+{
+    public class EmailTitleList : List<EmailTitleListItem>
+    {
+    }
+}

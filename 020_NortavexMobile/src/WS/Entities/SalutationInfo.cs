@@ -1,0 +1,8 @@
+namespace Nortavex.WS.Entities
+{
+    public class SalutationInfo
+    {
+        public string placeholder;
+        public string salutation;
+    }
+}
