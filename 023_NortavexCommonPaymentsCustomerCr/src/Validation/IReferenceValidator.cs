@@ -1,0 +1,7 @@
+namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation
+{
+	public interface IReferenceValidator
+	{
+		bool IsCorrectReference(string codeLine);
+	}
+}
