@@ -37,7 +37,7 @@ Public Class DBScript
 	Dim storageGroupConnections As New Hashtable
 	Dim openTransactions As New Hashtable
 	Dim transactionDepth As New Hashtable
-	Dim condition As DBCondition = DBCondition.None
+	Dim condition As DBCondition = CType(0, DBCondition)
 	Dim conditionTrue As Boolean = True
 	Dim conditionWasTrue As Boolean = False
 	Dim conditionOuterIsFalse As Boolean = False
@@ -755,7 +755,7 @@ Public Class DBScript
 
 	Private Sub ScriptCmd_If(ByRef s As String, ByRef arg1 As String, ByRef arg2 As String, ByRef msgOut As BinaryWriter, ByRef currentStm As String, ByRef delayedStms As ArrayList, ByRef delayedSelects As ArrayList)
 		Dim cond As DBCondition = CByte(arg1)
-		If cond = DBCondition.FreeForm Then
+		If cond = DBCondition.CompareValue Then
 			Dim t As String = ""
 			conditionTrue = False
 			Dim nums(1) As String
@@ -882,8 +882,8 @@ Public Class DBScript
 			Finally
 				Select Case cond
 					Case DBCondition.Empty : conditionTrue = (c = 0)
-					Case DBCondition.Filled : conditionTrue = (c <> 0)
-					Case DBCondition.Single : conditionTrue = (c = 1)
+					Case DBCondition.NonEmpty : conditionTrue = (c <> 0)
+					Case DBCondition.OneRow : conditionTrue = (c = 1)
 					Case Else : conditionTrue = True
 				End Select
 			End Try
@@ -893,7 +893,7 @@ Public Class DBScript
 
 	Private Sub ScriptCmd_ElseIf(ByRef s As String, ByRef arg1 As String, ByRef arg2 As String, ByRef msgOut As BinaryWriter, ByRef currentStm As String, ByRef delayedStms As ArrayList, ByRef delayedSelects As ArrayList)
 		Dim cond As DBCondition = CByte(arg1)
-		If cond = DBCondition.FreeForm Then
+		If cond = DBCondition.CompareValue Then
 			conditionTrue = False
 			Dim t As String = SubstituteProperties(arg2)
 			Dim nums(1) As String
@@ -988,8 +988,8 @@ Public Class DBScript
 			Finally
 				Select Case cond
 					Case DBCondition.Empty : conditionTrue = (c = 0)
-					Case DBCondition.Filled : conditionTrue = (c <> 0)
-					Case DBCondition.Single : conditionTrue = (c = 1)
+					Case DBCondition.NonEmpty : conditionTrue = (c <> 0)
+					Case DBCondition.OneRow : conditionTrue = (c = 1)
 					Case Else : conditionTrue = True
 				End Select
 			End Try
@@ -997,12 +997,12 @@ Public Class DBScript
 	End Sub
 
 	Private Sub ScriptCmd_Else(ByRef s As String, ByRef arg1 As String, ByRef arg2 As String, ByRef msgOut As BinaryWriter, ByRef currentStm As String, ByRef delayedStms As ArrayList, ByRef delayedSelects As ArrayList)
-		condition = DBCondition.None
+		condition = CType(0, DBCondition)
 		conditionTrue = Not conditionWasTrue AndAlso Not conditionTrue
 	End Sub
 
 	Private Sub ScriptCmd_EndIf(ByRef s As String, ByRef arg1 As String, ByRef arg2 As String, ByRef msgOut As BinaryWriter, ByRef currentStm As String, ByRef delayedStms As ArrayList, ByRef delayedSelects As ArrayList)
-		condition = DBCondition.None
+		condition = CType(0, DBCondition)
 		conditionTrue = True
 		conditionWasTrue = False
 	End Sub
@@ -1186,10 +1186,10 @@ Public Class DBScript
 			Dim value As Object = Nothing
 
 			Select Case type
-				Case DataTypeEnum.bin
+				Case DataTypeEnum.tByteArray
 					Dim length As Integer = msgIn.ReadInt32
 					value = msgIn.ReadBytes(length)
-				Case DataTypeEnum.str
+				Case DataTypeEnum.tString
 					Dim strValue As String = msgIn.ReadString
 					If strValue.StartsWith("[{ResultSet.") AndAlso strValue.EndsWith("}]") Then
 						strValue = strValue.Substring("[{ResultSet.".Length, strValue.Length - "[{ResultSet.".Length - 2)
@@ -1207,17 +1207,17 @@ Public Class DBScript
 					Else
 						value = SubstituteProperties(strValue)
 					End If
-				Case DataTypeEnum.Guid
+				Case DataTypeEnum.tUniqueID
 					value = New Guid(msgIn.ReadBytes(16))
-				Case DataTypeEnum.int
+				Case DataTypeEnum.tInteger
 					value = msgIn.ReadInt32
-				Case DataTypeEnum.long
+				Case DataTypeEnum.tLong
 					value = msgIn.ReadInt64
-				Case DataTypeEnum.float
+				Case DataTypeEnum.tDouble
 					value = msgIn.ReadDouble
-				Case DataTypeEnum.datetime
+				Case DataTypeEnum.tDate
 					value = New DateTime(msgIn.ReadInt64)
-				Case DataTypeEnum.money
+				Case DataTypeEnum.tDecimal
 					value = msgIn.ReadDecimal
 			End Select
 
@@ -1962,7 +1962,7 @@ Public Class DBScript
 
 				For nrows = 0 To rowix - 1
 					Database.WriteTypeSpecific(types(i), rowData(loopFieldIx), bw)
-					If types(i) = DataTypeEnum.bin AndAlso _
+					If types(i) = DataTypeEnum.tByteArray AndAlso _
 					  rowData(loopFieldIx) IsNot DBNull.Value AndAlso _
 					  rowData(loopFieldIx) IsNot Nothing AndAlso _
 					  CType(rowData(loopFieldIx), Byte()).Length > 10000 Then
@@ -2085,11 +2085,11 @@ Public Class DBScript
 
 			fieldsraw(nFields) = targetfield
 			fields(nFields) = targetlower
-			types(nFields) = DataTypeEnum.str
+			types(nFields) = DataTypeEnum.tString
 
 			ht("fields:count") = nFields + 1
 			ht("fields:" & nFields) = targetfield
-			ht("types:" & targetlower) = DataTypeEnum.str
+			ht("types:" & targetlower) = DataTypeEnum.tString
 		End If
 
 		Dim nValues As Int32 = ht("rows:count")
@@ -2262,8 +2262,8 @@ Public Class DBScript
 		bw.Write(1)
 		bw.Write(1)
 		bw.Write(field)
-		bw.Write(CByte(DataTypeEnum.str))
-		Database.WriteTypeSpecific(DataTypeEnum.str, value, bw)
+		bw.Write(CByte(DataTypeEnum.tString))
+		Database.WriteTypeSpecific(DataTypeEnum.tString, value, bw)
 		bw.Write(CByte(0))
 	End Sub
 

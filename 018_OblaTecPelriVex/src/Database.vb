@@ -78,29 +78,29 @@ Friend Class Database
     Friend Shared Function DatabaseTypeToDataType(ByVal BackendName As String) As Global.OblaTec.BW2Global.DataTypeEnum
         Select Case BackendName
             Case "bigint"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.int64
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tLong
             Case "int"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.int32
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tInteger
             Case "smallint"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.int16
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tShort
             Case "tinyint"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.byte
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tByte
             Case "bit"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.bool
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tBoolean
             Case "decimal", "numeric", "money", "smallmoney"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.decimal
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tDecimal
             Case "float", "real"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.double
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tDouble
             Case "date", "datetime", "smalldatetime"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.DateTime
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tDate
             Case "char", "varchar", "nchar", "nvarchar", "text", "ntext"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.string
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tString
             Case "binary", "varbinary", "image", "timestamp"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.binary
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
             Case "uniqueidentifier"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.guid
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID
             Case Else
-                Return Global.OblaTec.BW2Global.DataTypeEnum.string
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tString
         End Select
     End Function
 
@@ -126,7 +126,7 @@ Friend Class Database
     ''' </summary>
     Friend Shared Sub WriteTypeSpecific(ByVal DataType As Global.OblaTec.BW2Global.DataTypeEnum, ByVal Value As Object, ByVal bw As BinaryWriter)
         Select Case DataType
-            Case Global.OblaTec.BW2Global.DataTypeEnum.int64
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tLong
                 Dim l As Long
                 If TypeOf (Value) IsNot DBNull Then
                     Try
@@ -135,7 +135,7 @@ Friend Class Database
                     End Try
                 End If
                 bw.Write(l)
-            Case Global.OblaTec.BW2Global.DataTypeEnum.int32
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tInteger
                 Dim l As Integer
                 If TypeOf (Value) IsNot DBNull Then
                     Try
@@ -144,7 +144,7 @@ Friend Class Database
                     End Try
                 End If
                 bw.Write(l)
-            Case Global.OblaTec.BW2Global.DataTypeEnum.int16
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tShort
                 Dim l As Short
                 If TypeOf (Value) IsNot DBNull Then
                     Try
@@ -153,7 +153,7 @@ Friend Class Database
                     End Try
                 End If
                 bw.Write(l)
-            Case Global.OblaTec.BW2Global.DataTypeEnum.byte
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tByte
                 Dim l As Byte
                 If TypeOf (Value) IsNot DBNull Then
                     Try
@@ -162,7 +162,7 @@ Friend Class Database
                     End Try
                 End If
                 bw.Write(l)
-            Case Global.OblaTec.BW2Global.DataTypeEnum.bool
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tBoolean
                 Dim l As Boolean = False
                 If TypeOf (Value) IsNot DBNull Then
                     Try
@@ -171,7 +171,7 @@ Friend Class Database
                     End Try
                 End If
                 bw.Write(l)
-            Case Global.OblaTec.BW2Global.DataTypeEnum.decimal
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tDecimal
                 Dim l As Decimal
                 If TypeOf (Value) IsNot DBNull Then
                     Try
@@ -180,7 +180,7 @@ Friend Class Database
                     End Try
                 End If
                 bw.Write(l)
-            Case Global.OblaTec.BW2Global.DataTypeEnum.double
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tDouble
                 Dim l As Double
                 If TypeOf (Value) IsNot DBNull Then
                     Try
@@ -189,7 +189,7 @@ Friend Class Database
                     End Try
                 End If
                 bw.Write(l)
-            Case Global.OblaTec.BW2Global.DataTypeEnum.DateTime
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tDate
                 If IsDate(Value) Then
                     Dim d = CDate(Value)
                     ' Only Ticks are written, so the DateTimeKind does not survive the round trip.
@@ -200,7 +200,7 @@ Friend Class Database
                     ' the eight-byte width.
                     bw.Write(CType(-1, Long))
                 End If
-            Case Global.OblaTec.BW2Global.DataTypeEnum.string
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tString
                 ' Nothing and DBNull both become an empty string, not a missing value.
                 Dim l As String = ""
                 If Not Value Is Nothing Then
@@ -215,7 +215,7 @@ Friend Class Database
                     End If
                 End If
                 bw.Write(l)
-            Case Global.OblaTec.BW2Global.DataTypeEnum.guid
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID
                 Dim l As String = ""
                 If Not Value Is Nothing Then
                     If TypeOf (Value) IsNot DBNull Then
@@ -229,7 +229,7 @@ Friend Class Database
                     End If
                 End If
                 bw.Write(l)
-            Case Global.OblaTec.BW2Global.DataTypeEnum.binary
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
                 Dim l As Byte() = Nothing
                 If TypeOf (Value) IsNot DBNull Then
                     Try
@@ -277,9 +277,9 @@ Friend Class Database
             Return "NULL"
         End If
         Select Case DataType
-            Case Global.OblaTec.BW2Global.DataTypeEnum.bool
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tBoolean
                 fieldValue = CType(CBool(Value), Integer).ToString
-            Case Global.OblaTec.BW2Global.DataTypeEnum.DateTime
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tDate
                 If IsDate(Value) Then
                     Dim d = CDate(Value)
                     If d.Ticks <> 0 Then
@@ -292,7 +292,7 @@ Friend Class Database
                 Else
                     fieldValue = "NULL"
                 End If
-            Case Global.OblaTec.BW2Global.DataTypeEnum.string, Global.OblaTec.BW2Global.DataTypeEnum.guid
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tString, Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID
                 If Value Is Nothing Then
                     fieldValue = ""
                 Else
@@ -301,7 +301,7 @@ Friend Class Database
                     ' than NULL.
                     fieldValue = Replace(Value.ToString, "'", "''")
                 End If
-            Case Global.OblaTec.BW2Global.DataTypeEnum.binary
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
                 If Value Is Nothing Then
                     fieldValue = "NULL"
                 Else
@@ -368,32 +368,32 @@ Friend Class Database
                     ' width. An unmatched type byte reads nothing, and every later field is then
                     ' read from the wrong offset.
                     Select Case FieldType(fieldIndex)
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.int64
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tLong
                             v = CType(bkr.ReadInt64(), Long)
                             For r = 1 To rows - 1
                                 bkr.ReadInt64()
                             Next
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.int32
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tInteger
                             v = CType(bkr.ReadInt32(), Integer)
                             For r = 1 To rows - 1
                                 bkr.ReadInt32()
                             Next
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.int16
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tShort
                             v = CType(bkr.ReadInt16(), Short)
                             For r = 1 To rows - 1
                                 bkr.ReadInt16()
                             Next
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.byte
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tByte
                             v = CType(bkr.ReadByte(), Byte)
                             For r = 1 To rows - 1
                                 bkr.ReadByte()
                             Next
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.bool
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tBoolean
                             v = CType(bkr.ReadBoolean(), Boolean)
                             For r = 1 To rows - 1
                                 bkr.ReadBoolean()
                             Next
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.decimal
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tDecimal
                             ' The array initializer reads the four Int32 values left to right.
                             ' Together they are the 16 bytes BinaryWriter writes for a Decimal.
                             v = CType(New Decimal(New Integer() {bkr.ReadInt32, bkr.ReadInt32, bkr.ReadInt32, bkr.ReadInt32}), Decimal)
@@ -403,23 +403,23 @@ Friend Class Database
                                 bkr.ReadInt32()
                                 bkr.ReadInt32()
                             Next
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.double
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tDouble
                             v = CType(bkr.ReadDouble(), Double)
                             For r = 1 To rows - 1
                                 bkr.ReadDouble()
                             Next
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.DateTime
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tDate
                             Dim l As Long = CType(bkr.ReadInt64(), Long)
                             If l >= 0 Then v = New DateTime(l)
                             For r = 1 To rows - 1
                                 bkr.ReadInt64()
                             Next
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.string, Global.OblaTec.BW2Global.DataTypeEnum.guid
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tString, Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID
                             v = CType(bkr.ReadString(), String)
                             For r = 1 To rows - 1
                                 bkr.ReadString()
                             Next
-                        Case Global.OblaTec.BW2Global.DataTypeEnum.binary
+                        Case Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
                             Dim length As Integer = CType(bkr.ReadInt32, Integer)
                             If length > 0 Then
                                 v = bkr.ReadBytes(length)
@@ -454,13 +454,13 @@ Friend Class Database
             Return "NULL"
         End If
         Select Case DataType
-            Case Global.OblaTec.BW2Global.DataTypeEnum.bool
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tBoolean
                 If CType(Value, Boolean) Then
                     fieldValue = "1"
                 Else
                     fieldValue = "0"
                 End If
-            Case Global.OblaTec.BW2Global.DataTypeEnum.DateTime
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tDate
                 If IsDate(Value) Then
                     Dim d = CDate(Value)
                     If d.Ticks <> 0 Then
@@ -472,9 +472,9 @@ Friend Class Database
                 Else
                     fieldValue = "NULL"
                 End If
-            Case Global.OblaTec.BW2Global.DataTypeEnum.string, Global.OblaTec.BW2Global.DataTypeEnum.guid
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tString, Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID
                 fieldValue = Value.ToString
-            Case Global.OblaTec.BW2Global.DataTypeEnum.binary
+            Case Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
                 If Value Is Nothing Then
                     fieldValue = "NULL"
                 Else
@@ -512,55 +512,55 @@ Friend Class Database
     Friend Shared Function DatabaseTypeToDataType(ByVal fieldname As String, ByVal t As Type, ByVal BackendName As String) As OblaTec.BW2Global.DataTypeEnum
         Select Case LCase(BackendName)
             Case "bigint"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.int64
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tLong
             Case "int", "integer"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.int32
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tInteger
             Case "smallint"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.int16
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tShort
             Case "tinyint", "byte"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.byte
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tByte
             Case "bit"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.bool
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tBoolean
             Case "decimal", "numeric", "money", "smallmoney"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.decimal
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tDecimal
             Case "float", "real", "double"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.double
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tDouble
             Case "date", "datetime", "smalldatetime"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.DateTime
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tDate
             Case "char", "nchar", "nvarchar", "text", "ntext", "longvarchar"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.string
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tString
             Case "varchar"
                 ' A varchar column whose name ends in guid, in any case, is treated as a guid. For
                 ' example, OrderGUID maps to guid and OrderGuids to string.
                 If LCase(fieldname).EndsWith("guid") Then
-                    Return Global.OblaTec.BW2Global.DataTypeEnum.guid
+                    Return Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID
                 Else
-                    Return Global.OblaTec.BW2Global.DataTypeEnum.string
+                    Return Global.OblaTec.BW2Global.DataTypeEnum.tString
                 End If
             Case "binary", "varbinary", "image", "longvarbinary"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.binary
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
             Case "uniqueidentifier"
-                Return Global.OblaTec.BW2Global.DataTypeEnum.guid
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID
             ' timestamp is resolved by the .NET type: DateTime maps to DateTime, anything else to
             ' binary. t must not be Nothing for this case or for unknown type.
             Case "timestamp"
                 If t.Name = "DateTime" Then
-                    Return Global.OblaTec.BW2Global.DataTypeEnum.DateTime
+                    Return Global.OblaTec.BW2Global.DataTypeEnum.tDate
                 Else
-                    Return Global.OblaTec.BW2Global.DataTypeEnum.binary
+                    Return Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
                 End If
             Case "unknown type"
                 If t.Name = "Boolean" Then
-                    Return Global.OblaTec.BW2Global.DataTypeEnum.bool
+                    Return Global.OblaTec.BW2Global.DataTypeEnum.tBoolean
                 ElseIf t Is GetType(Byte()) Then
-                    Return Global.OblaTec.BW2Global.DataTypeEnum.binary
+                    Return Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
                 ElseIf t.Name = "Byte[]" Then
-                    Return Global.OblaTec.BW2Global.DataTypeEnum.binary
+                    Return Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
                 Else
-                    Return Global.OblaTec.BW2Global.DataTypeEnum.string
+                    Return Global.OblaTec.BW2Global.DataTypeEnum.tString
                 End If
             Case Else
-                Return Global.OblaTec.BW2Global.DataTypeEnum.string
+                Return Global.OblaTec.BW2Global.DataTypeEnum.tString
         End Select
     End Function
 End Class

@@ -15,7 +15,7 @@ Imports System.Text
 Imports System.Globalization
 
 Public Class IOHandler
-    Inherits BW2Global.LogWriter
+    Implements BW2Global.LogWriter
     Implements IDisposable
 
     Public Class RedirectException
@@ -37,13 +37,13 @@ Public Class IOHandler
 
     Public Shared IsLogging As Boolean = False
 
-    Public Sub log(ByVal s As String)
+    Public Sub log(ByVal s As String) Implements LogWriter.log
         If IsLogging Then
             m_Logger.log(s)
         End If
     End Sub
 
-    Public Sub logError(ByVal s As String)
+    Public Sub logError(ByVal s As String) Implements LogWriter.logError
         m_Logger.logError(s)
     End Sub
 
@@ -154,9 +154,9 @@ Public Class IOHandler
                 ' Encrypt if flags set
                 If ecrypted Then
                     If comp Then
-                        bmsgOutArray = cs.Encrypt(bmsgOutArray, pubkey, EncryptionMethod.AES128, CompressionMethod.gzip, MessageAuthenticationMethod.HMAC_SHA1)
+                        bmsgOutArray = cs.Encrypt(bmsgOutArray, pubkey, EncryptionMethod.AES128, CompressionMethod.gzip, MessageAuthenticationMethod.SHA1)
                     Else
-                        bmsgOutArray = cs.Encrypt(bmsgOutArray, pubkey, EncryptionMethod.AES128, CompressionMethod.None, MessageAuthenticationMethod.HMAC_SHA1)
+                        bmsgOutArray = cs.Encrypt(bmsgOutArray, pubkey, EncryptionMethod.AES128, CompressionMethod.None, MessageAuthenticationMethod.SHA1)
                     End If
                 ElseIf comp Then
                     bmsgOutArray = cs.Encrypt(bmsgOutArray, pubkey, EncryptionMethod.None, CompressionMethod.gzip, MessageAuthenticationMethod.None)
@@ -292,7 +292,7 @@ Public Class IOHandler
             End SyncLock
         End If
         Select Case message_id
-            Case Messages.DBScript, Messages.ExtendedMessage
+            Case BW2Global.Transport.MessageID.DBScriptMessageID, BW2Global.Transport.MessageID.DBScriptMessageCompressResponseID
                 If sess Is Nothing Then Throw New PelriVexException("Session expired", "")
                 log("DBScript Message")
                 ExtendedMessageHandler.BeginRequest(msgIn, sess, reqID)
@@ -301,30 +301,30 @@ Public Class IOHandler
                 Finally
                     ExtendedMessageHandler.EndRequest(msgOut, reqID)
                 End Try
-            Case Messages.Login
+            Case BW2Global.Transport.MessageID.LoginMessageID
                 log("Login Message")
                 HandleLoginMessage(msgIn, msgOut)
-            Case Messages.AuthenticateUser
+            Case BW2Global.Transport.MessageID.AuthenticateMessageID
                 If sess Is Nothing Then Throw New PelriVexException("Session expired", "")
                 log("Authenticate Message")
                 HandleAuthenticateMessage(msgIn, msgOut, sess)
-            Case Messages.Logout
+            Case BW2Global.Transport.MessageID.LogoutMessageID
                 log("Logout Message")
                 If sess IsNot Nothing Then
                     HandleLogoutMessage(msgIn, msgOut, sess)
                 End If
-            Case Messages.ServerEvent
+            Case BW2Global.Transport.MessageID.ServerEventMessageID
                 If sess Is Nothing Then Throw New PelriVexException("Session expired", "")
                 HandleServerEventMessage(msgIn, msgOut, sess)
-            Case Messages.LicenseLease
+            Case BW2Global.Transport.MessageID.LicenseMessageID
                 If sess Is Nothing Then Throw New PelriVexException("Session expired", "")
                 HandleLicenseLeaseMessage(msgIn, msgOut, sess)
-            Case Messages.Download
+            Case BW2Global.Transport.MessageID.DownloadMessageID
                 HandleDownloadMessage(msgIn, msgOut)
-            Case Messages.RemoteProcedureCall
+            Case BW2Global.Transport.MessageID.ServerRPCID
                 If sess Is Nothing Then Throw New PelriVexException("Session expired", "")
                 HandleRemoteProcedureCallMessage(msgIn, msgOut, sess)
-            Case Messages.RequestChallenge
+            Case BW2Global.Transport.MessageID.ReguestChallenge
                 HandleReguestChallengeMessage(msgIn, msgOut)
         End Select
     End Sub
@@ -729,7 +729,7 @@ Public Class IOHandler
                         sSQL &= "FROM tbw2Items, "
                         sSQL &= "tbw2Users WHERE tbw2Items.Item_ID = tbw2Users.User_ID AND User_Active=1 "
                         sSQL &= "AND User_WindowsUserGuid = '" & Replace(args(1), "'", "''") & "' AND User_AllowWindowsIntegratedSecurity=1"
-                        If LDAP.CheckUserGuid(args(1)) Then
+                        If Not LDAP.CheckUserGuid(args(1)) Then
                             sSQL = ""
                         Else
                             domainValidation = "User successfully validated against domain."
@@ -862,7 +862,7 @@ Public Class IOHandler
                     Dim otherComputerName As String = CType(strDataReader.GetValue(1), String)
                     sg.CloseDataReader()
                     Dim message As String = "You signed in somewhere else."
-                    Me.PostServerEvent(sg, ServerEventEnum.UserSessionKicked, , , , sessionId, message)
+                    Me.PostServerEvent(sg, ServerEventEnum.ImmediateShutdownEvent, , , , sessionId, message)
                 Else
                     sg.CloseDataReader()
                 End If
@@ -887,28 +887,28 @@ Public Class IOHandler
                 'Delete the item locks of this user
                 sg.Execute(
                     "DELETE FROM tbw2ItemsLocks WHERE ItemLock_Session_Guid IN ( SELECT Session_Guid FROM tbw2Sessions WHERE Session_User_ID = @1) AND ItemLock_SurviveSessionClose=0",
-                    StorageRestriction.None,
+                    StorageRestriction.Unrestricted,
                     user_id)
                 'Delete the license leases of this user
                 sg.Execute(
                     "DELETE FROM tbw2LicensesLeases WHERE LicenseLease_Session_Guid IN ( SELECT Session_Guid FROM tbw2Sessions WHERE Session_User_ID = @1)",
-                    StorageRestriction.None,
+                    StorageRestriction.Unrestricted,
                     user_id)
                 'End the open sessions of this user
                 sg.Execute(
                     "UPDATE tbw2Sessions SET Session_End = GetDate(), Session_EndedBy_Session_Guid = @2 WHERE Session_User_ID = @1 AND Session_End IS NULL",
-                    StorageRestriction.None,
+                    StorageRestriction.Unrestricted,
                     user_id, sess.m_Guid)
                 If windowsHello Then
                     sg.Execute(
-                        "Update tbw2UserPasskeys SET UserPasskey_ActiveChallenge = NULL, UserPasskey_ExpirationDate = NULL, UserPasskey_LastLoginDate = GETDATE() WHERE UserPasskey_User_ID = @1 AND UserPasskey_ComputerName = @2", StorageRestriction.None,
+                        "Update tbw2UserPasskeys SET UserPasskey_ActiveChallenge = NULL, UserPasskey_ExpirationDate = NULL, UserPasskey_LastLoginDate = GETDATE() WHERE UserPasskey_User_ID = @1 AND UserPasskey_ComputerName = @2", StorageRestriction.Unrestricted,
                         user_id, computerName)
                 End If
 
                 'Create the new session
                 sg.Execute(
                     "INSERT INTO tbw2Sessions ( Session_Guid, Session_ApplicationGuid, Session_Key, Session_User_ID, Session_User_Languages, Session_SecurityLevel, Session_BrowserVersion, Session_Addresses, Session_Computername, Session_BOVersion, Session_CacheVersion )  VALUES ( @1, @2, @3, @4, @5, 0, @6, @7, @8, @9, @10 )",
-                    StorageRestriction.None, sess.m_Guid,
+                    StorageRestriction.Unrestricted, sess.m_Guid,
                     New Guid(browser_guid), key, user_id, user_languages, browserversion, useragent, l_clienttime,
                     sess.m_BOVersion, cacheVersion)
 
@@ -929,9 +929,9 @@ Public Class IOHandler
 
                 If Not isAutomationUser Then
                     Dim leaseLockStatus As LicenseLeaseStatus = LicenseChecker.Instance.LeaseModule(sg, sess, 0)
-                    If leaseLockStatus = LicenseLeaseStatus.AllLicensesInUse Then
+                    If leaseLockStatus = LicenseLeaseStatus.Denied Then
                         Throw New BW2SecurityException("All licenses in use.")
-                    ElseIf leaseLockStatus = LicenseLeaseStatus.SystemError Then
+                    ElseIf leaseLockStatus = LicenseLeaseStatus.Unknown Then
                         Throw New BW2SecurityException("Module license cannot be verified. Check portal license.")
                     End If
                 End If
@@ -970,7 +970,7 @@ Public Class IOHandler
                 End While
                 sg.CloseDataReader()
 
-                PostServerEvent(sg, ServerEventEnum.UserLogin, , , sess.m_UserID, , , sess.m_ID)
+                PostServerEvent(sg, ServerEventEnum.LoginEvent, , , sess.m_UserID, , , sess.m_ID)
                 sg.Commit()
 
                 With msgOut
@@ -1011,8 +1011,8 @@ Public Class IOHandler
 
                     .Write(portalInfoRecovery.Ticks)
 
-                    LicenseChecker.Instance.LicenseInfo.Serialize(msgOut, LicenseInfo.SerializationTag.ListenerInfo Or
-                                                                          LicenseInfo.SerializationTag.ModuleLicense)
+                    LicenseChecker.Instance.LicenseInfo.Serialize(msgOut, LicenseInfo.SerializationTag.Info Or
+                                                                          LicenseInfo.SerializationTag.ObjectMapping Or LicenseInfo.SerializationTag.RoleMapping Or LicenseInfo.SerializationTag.PurchasedCals)
                 End With
             Catch ex As Exception
                 BW2Global.Application.log(ex.Message)
@@ -1166,7 +1166,7 @@ Public Class IOHandler
 
         Dim portal As Portal = App.Portal(sess.m_Portal)
 
-        PostServerEvent(sg, ServerEventEnum.UserLogout, , , sess.m_UserID, , , sess.m_ID)
+        PostServerEvent(sg, ServerEventEnum.LogoutEvent, , , sess.m_UserID, , , sess.m_ID)
         sg.Commit()
         sg.Close()
     End Sub
@@ -1264,7 +1264,7 @@ Public Class IOHandler
         Try
             request = msgIn.ReadInt32
             If request = 1 Then ' lease
-                Dim status As LicenseLeaseStatus = LicenseLeaseStatus.SystemError
+                Dim status As LicenseLeaseStatus = LicenseLeaseStatus.Unknown
                 Dim licenseID As Integer = msgIn.ReadInt32
                 status = LicenseChecker.Instance.LeaseModule(App, sess, licenseID)
                 msgOut.Write(CInt(status))
@@ -1277,7 +1277,7 @@ Public Class IOHandler
                     msgOut.Write(CInt(status))
                 Next
             ElseIf request = 3 Then ' info
-                LicenseChecker.Instance.LicenseInfo.Serialize(msgOut, LicenseInfo.SerializationTag.EnterpriseLicense)
+                LicenseChecker.Instance.LicenseInfo.Serialize(msgOut, LicenseInfo.SerializationTag.Info Or LicenseInfo.SerializationTag.ObjectMapping Or LicenseInfo.SerializationTag.RoleMapping Or LicenseInfo.SerializationTag.PurchasedCals)
             ElseIf request = 4 Then ' replace
                 Dim licenseContent As String = Nothing
                 Dim bytesAvailable As Integer = msgIn.ReadInt32()
@@ -1316,7 +1316,7 @@ Public Class IOHandler
             sg.Begin()
             sg.Execute(
                 "Update tbw2UserPasskeys SET UserPasskey_ActiveChallenge = @1, UserPasskey_ExpirationDate = @2 WHERE UserPasskey_User_ID = @3 AND UserPasskey_ComputerName = @4",
-                StorageRestriction.None,
+                StorageRestriction.Unrestricted,
                 base64, DateTime.Now.AddMinutes(1), userId, computerName)
             sg.Commit()
 
@@ -1352,15 +1352,15 @@ Public Class IOHandler
             name = sess.m_Portal & "." & name
         End If
 
-        Dim sgi As StorageGroupInfo = App(name)
+        Dim sgi As Transactions.StorageGroupInfo = App(name)
         If sgi IsNot Nothing Then
             If storagegroupconnections.ContainsKey(sgi.ConnectString.ToLower(CultureInfo.InvariantCulture)) Then
                 sg = CType(storagegroupconnections(sgi.ConnectString.ToLower(CultureInfo.InvariantCulture)), StorageGroup)
             Else
-                Dim sgi2 As StorageGroupInfo
+                Dim sgi2 As Transactions.StorageGroupInfo
                 Dim de As DictionaryEntry
                 For Each de In App.m_storagegroupinfos
-                    sgi2 = CType(de.Value, StorageGroupInfo)
+                    sgi2 = CType(de.Value, Transactions.StorageGroupInfo)
                     If (sgi2 IsNot sgi) AndAlso sgi2.ConnectString = sgi.ConnectString Then
                         Dim sg2 As StorageGroup = CType(storagegroups(de.Key), StorageGroup)
                         If sg2 IsNot Nothing Then
@@ -1391,7 +1391,7 @@ Public Class IOHandler
 
         Dim lst As New List(Of IOHandler.DownloadFileInfo)
 
-        Dim siGC As StorageGroupInfo = App("portals." & sPortalGuid)
+        Dim siGC As Transactions.StorageGroupInfo = App("portals." & sPortalGuid)
         If siGC Is Nothing Then Throw New PelriVexException("Unknown Portal. The Portal Guid or URL is wrong.",
                                                            "")
         Dim sg As StorageGroup = siGC.Create(False)
@@ -1463,7 +1463,7 @@ Public Class IOHandler
 
     Public Function HandleDownloadFile(ByVal sPortalGuid As String, ByRef dfi As IOHandler.DownloadFileInfo) As Byte()
 
-        Dim siGC As StorageGroupInfo = App("portals." & sPortalGuid)
+        Dim siGC As Transactions.StorageGroupInfo = App("portals." & sPortalGuid)
         If siGC Is Nothing Then Throw New PelriVexException("Unknown Portal. The Portal Guid or URL is wrong.",
                                                            "")
 

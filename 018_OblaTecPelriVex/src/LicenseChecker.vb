@@ -74,7 +74,7 @@ Public NotInheritable Class LicenseChecker
     Public Function IsLicenseValid() As Boolean
         ' A licence in its grace period still counts as valid.
         Select Case licInfo.GetLincenseState()
-            Case LicenseState.Valid, LicenseState.GracePeriod
+            Case LicenseState.Valid, LicenseState.InGracePeriod
                 Return True
             Case Else
                 Return False
@@ -97,7 +97,7 @@ Public NotInheritable Class LicenseChecker
     ''' <param name="app">The application.</param>
     ''' <param name="sess">The session which wants to lease the module.</param>
     ''' <param name="moduleId">The module id of the module being leased.</param>
-    ''' <returns>LicenseLeaseStatus.SuccessForFresh on success, an error based status otherwise.</returns>
+    ''' <returns>LicenseLeaseStatus.Granted on success, an error based status otherwise.</returns>
     Public Function LeaseModule(app As Application, sess As Session, moduleId As Integer) As LicenseLeaseStatus
         ' The storage group is closed even if the lease throws.
         Dim sg As StorageGroup = app.GetSystemStorageGroup(sess, True)
@@ -115,11 +115,11 @@ Public NotInheritable Class LicenseChecker
     ''' <param name="sg">The storage group.</param>
     ''' <param name="sess">The session which wants to lease the module.</param>
     ''' <param name="moduleId">The module id of the module being leased.</param>
-    ''' <returns>LicenseLeaseStatus.SuccessForFresh on success, an error based status otherwise.</returns>
+    ''' <returns>LicenseLeaseStatus.Granted on success, an error based status otherwise.</returns>
     Public Function LeaseModule(sg As StorageGroup, sess As Session, moduleId As Integer) As LicenseLeaseStatus
         Dim rv As LicenseLeaseStatus = LicenseLeaseStatus.Unknown
 
-        ' A permanent licence error returns Unknown rather than Failure, so callers can tell a
+        ' A permanent licence error returns Unknown rather than Denied, so callers can tell a
         ' broken licence from an exhausted or ungranted module.
         If HasPermanentError() Then
             Return rv
@@ -127,14 +127,14 @@ Public NotInheritable Class LicenseChecker
 
         ' Modules without a Grant in the licence fail here, before any database access.
         If Not licInfo.PurchasedModuleCals.ContainsKey(moduleId) Then
-            Return LicenseLeaseStatus.Failure
+            Return LicenseLeaseStatus.Denied
         End If
 
-        ' If this session already holds the module, no second row is inserted and SuccessReplace
+        ' If this session already holds the module, no second row is inserted and AlreadyLeased
         ' is returned, so repeated leases by one session take only one seat.
         Dim dr As IDataReader = sg.GetDataReader("SELECT LicenseLease_Date FROM tbw2LicensesLeases WHERE " & "LicenseLease_Module_Number = @1 AND LicenseLease_Session_Guid = @2", moduleId, sess.GUID)
         If dr.Read() Then
-            rv = LicenseLeaseStatus.SuccessReplace
+            rv = LicenseLeaseStatus.AlreadyLeased
             Dim associatedWithSessionDate = dr.GetDateTime(0)
             BW2Global.Application.logError(String.Format("Session {0} leased module {1} that is already leased to the session. Existing lease: {2}, new lease: {3}", sess.m_UserName, moduleId, associatedWithSessionDate.ToString("yyyy-MM-dd HH:mm:ss"), Date.Now.ToString("yyyy-MM-dd HH:mm:ss")))
         End If
@@ -144,14 +144,14 @@ Public NotInheritable Class LicenseChecker
         If rv = LicenseLeaseStatus.Unknown Then
             ' Seat check and insert go to the database as one batch, capped by the purchased count
             ' from the licence (an integer, concatenated into the SQL). With 5 seats and 5
-            ' existing leases no row is inserted, AffectedRowCount is 0 and the result is Failure.
+            ' existing leases no row is inserted, AffectedRowCount is 0 and the result is Denied.
             Dim leaseIfUnderCalCmd = "IF (SELECT COUNT(*) FROM tbw2LicensesLeases WHERE LicenseLease_Module_Number = @1) < " & licInfo.PurchasedModuleCals(moduleId) & vbCrLf & "BEGIN" & vbCrLf & "  INSERT INTO tbw2LicensesLeases (LicenseLease_Module_Number, LicenseLease_Session_Guid) VALUES (@1, @2)" & vbCrLf & "END"
 
-            sg.Execute(leaseIfUnderCalCmd, StorageRestriction.None, moduleId, sess.GUID)
+            sg.Execute(leaseIfUnderCalCmd, StorageRestriction.Unrestricted, moduleId, sess.GUID)
             If sg.AffectedRowCount > 0 Then
-                rv = LicenseLeaseStatus.SuccessForFresh
+                rv = LicenseLeaseStatus.Granted
             Else
-                rv = LicenseLeaseStatus.Failure
+                rv = LicenseLeaseStatus.Denied
             End If
         End If
 
@@ -165,7 +165,7 @@ Public NotInheritable Class LicenseChecker
     ''' <param name="app">The application.</param>
     ''' <param name="sess">The session which wants to release the module.</param>
     ''' <param name="moduleId">The module id of the module being released.</param>
-    ''' <returns>LicenseLeaseStatus.SuccessForReleased on success, an error based status otherwise.</returns>
+    ''' <returns>LicenseLeaseStatus.Released on success, an error based status otherwise.</returns>
     Public Function ReleaseModule(app As Application, sess As Session, moduleId As Integer) As LicenseLeaseStatus
         Dim rv As LicenseLeaseStatus = LicenseLeaseStatus.Unknown
 
@@ -176,13 +176,13 @@ Public NotInheritable Class LicenseChecker
         Dim sg As StorageGroup = app.GetSystemStorageGroup(sess, True)
         Try
             ' Zero deleted rows means the session held no lease. That is logged and reported as
-            ' ReleasedOnUnused, not thrown.
-            sg.Execute("DELETE FROM tbw2LicensesLeases WHERE LicenseLease_Module_Number = @1 AND LicenseLease_Session_Guid = @2", StorageRestriction.None, moduleId, sess.GUID)
+            ' AlreadyReleased, not thrown.
+            sg.Execute("DELETE FROM tbw2LicensesLeases WHERE LicenseLease_Module_Number = @1 AND LicenseLease_Session_Guid = @2", StorageRestriction.Unrestricted, moduleId, sess.GUID)
             If sg.AffectedRowCount > 0 Then
-                rv = LicenseLeaseStatus.SuccessForReleased
+                rv = LicenseLeaseStatus.Released
             Else
                 BW2Global.Application.logError(String.Format("Session {0} released module {1} that has not beed leased to it.", sess.m_UserName, moduleId))
-                rv = LicenseLeaseStatus.ReleasedOnUnused
+                rv = LicenseLeaseStatus.AlreadyReleased
             End If
         Finally
             sg.Close()
@@ -197,7 +197,7 @@ Public NotInheritable Class LicenseChecker
     ''' <param name="app">The application.</param>
     ''' <param name="sess">The session which wants to replace the license.</param>
     ''' <param name="licXml">The new license file as XML string.</param>
-    ''' <returns>LicenseState.Error on failure, the new license state of the server otherwise.</returns>
+    ''' <returns>LicenseState.Invalid on failure, the new license state of the server otherwise.</returns>
     Public Function ReplaceLicense(app As Application, sess As Session, licXml As String) As LicenseState
         Dim rv As LicenseState
 
@@ -212,7 +212,7 @@ Public NotInheritable Class LicenseChecker
                 If newLicChecker.IsLicenseValid() Then
                     ' Stored as UTF-8 bytes, the same encoding LoadFromXml decodes on startup. The
                     ' update has no WHERE clause, so every row gets the licence.
-                    sg.Execute("UPDATE tbw2PortalInfo SET PortalInfo_Stream = @1", StorageRestriction.None, Encoding.UTF8.GetBytes(licXml))
+                    sg.Execute("UPDATE tbw2PortalInfo SET PortalInfo_Stream = @1", StorageRestriction.Unrestricted, Encoding.UTF8.GetBytes(licXml))
                     m_instance = newLicChecker
                 End If
 
@@ -236,7 +236,7 @@ Public NotInheritable Class LicenseChecker
             SyncLock GetType(LicenseChecker)
                 Dim newLicChecker = New LicenseChecker()
                 ' Clearing the stream makes the next startup take the empty-licence path and load
-                ' as Error. The running instance is replaced by one that never loaded a licence.
+                ' as Invalid. The running instance is replaced by one that never loaded a licence.
                 sg.Execute("UPDATE tbw2PortalInfo SET PortalInfo_Stream = NULL")
                 m_instance = newLicChecker
             End SyncLock
@@ -262,7 +262,7 @@ Public NotInheritable Class LicenseChecker
         If String.IsNullOrEmpty(licXml) Then
             BW2Global.Application.log("Failed to load license from the database. License string is null.")
             ' The server MAC is recorded even when no licence is stored.
-            Me.LicenseInfo.PermanentErrorState = LicenseState.Error
+            Me.LicenseInfo.PermanentErrorState = LicenseState.Invalid
             Me.LicenseInfo.SetServerMacAddress(GetServerMacAddress())
         Else
             LoadFromXml(app, sg, licXml)
@@ -270,7 +270,7 @@ Public NotInheritable Class LicenseChecker
     End Sub
 
     Private Sub LoadFromXml(app As Application, sg As StorageGroup, licXml As String)
-        ' Starts as Unknown. Any exception below sets Error, and only the final MAC and portal
+        ' Starts as Unknown. Any exception below sets Invalid, and only the final MAC and portal
         ' checks can set Valid.
         Me.LicenseInfo.PermanentErrorState = LicenseState.Unknown
 
@@ -321,7 +321,7 @@ Public NotInheritable Class LicenseChecker
                 End If
             Catch ex As Exception
                 ' Inner errors are rewrapped with a signature prefix and reach the outer catch,
-                ' which sets Error.
+                ' which sets Invalid.
                 Throw New IO.InvalidDataException("Signature validation failed: " & ex.Message)
             End Try
             ' Validate the license.
@@ -372,7 +372,7 @@ Public NotInheritable Class LicenseChecker
                     Dim randomId As Guid = dr.GetGuid(1)
                     ' Lookup uses Guid.ToString(), the lowercase hyphenated form, so Object text
                     ' in the licence must match that exact form or a KeyNotFoundException turns
-                    ' the load into Error.
+                    ' the load into Invalid.
                     Dim randomIdGuid As String = randomId.ToString()
 
                     ' Verify with the configuration information in the XML file.
@@ -388,7 +388,7 @@ Public NotInheritable Class LicenseChecker
             Me.LicenseInfo.RoleToModuleMapping.Clear()
             Me.LicenseInfo.PurchasedModuleCals.Clear()
             ' A module granted twice, or a Grant missing either attribute, throws and the licence
-            ' loads as Error.
+            ' loads as Invalid.
             Dim purchasedMCals = (From g In licProperties.Descendants("Grant") Select New With {Key .ModuleId = CType(g.Attribute("module").Value, Integer), Key .ConcurrentUsers = CType(g.Attribute("concurrentUsers").Value, Integer)}).ToDictionary(Function(x) x.ModuleId, Function(x) x.ConcurrentUsers)
             For Each md In purchasedMCals
                 Me.LicenseInfo.PurchasedModuleCals.Add(md.Key, md.Value)
@@ -417,16 +417,16 @@ Public NotInheritable Class LicenseChecker
             ' needs both to match.
             If Not IsMatchingMacAddress(Me.LicenseInfo.LicenseMacAddress) Then
                 BW2Global.Application.logError(String.Format("License validation failed. Licensed mac: {0}, effective: {1}", Me.LicenseInfo.LicenseMacAddress, Me.LicenseInfo.ServerMacAddress))
-                Me.LicenseInfo.PermanentErrorState = LicenseState.WrongMacAddress
+                Me.LicenseInfo.PermanentErrorState = LicenseState.InvalidMacAddress
             ElseIf Me.LicenseInfo.LicensePortalGuid <> storedPortalGuid Then
                 BW2Global.Application.logError(String.Format("License validation failed. Licensed portal: {0}, effective: {1}", Me.LicenseInfo.LicensePortalGuid, storedPortalGuid))
-                Me.LicenseInfo.PermanentErrorState = LicenseState.WrongPortalGuid
+                Me.LicenseInfo.PermanentErrorState = LicenseState.InvalidPortalGuid
             Else
                 BW2Global.Application.log("License validation successful. No permanent errors.")
                 Me.LicenseInfo.PermanentErrorState = LicenseState.Valid
             End If
         Catch ex As Exception
-            Me.LicenseInfo.PermanentErrorState = LicenseState.Error
+            Me.LicenseInfo.PermanentErrorState = LicenseState.Invalid
 
             BW2Global.Application.logError("Failed to load license: " & ex.Message)
             BW2Global.Application.logError(ex.StackTrace)
@@ -434,7 +434,7 @@ Public NotInheritable Class LicenseChecker
     End Sub
 
     ''' <summary>
-    ''' Throws InvalidDataException so a missing required element ends the load as Error.
+    ''' Throws InvalidDataException so a missing required element ends the load as Invalid.
     ''' </summary>
     Private Shared Function AssertAndRetrieveElement(licProperties As XElement, name As String) As String
         Dim element As XElement = licProperties.Element(name)

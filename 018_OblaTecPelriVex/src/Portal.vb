@@ -517,7 +517,7 @@ Friend Class Portal
             sg.Begin()
             sg.Execute("INSERT INTO tpelriVexLog (ServerLog_Text,ServerLog_Session_ID,ServerLog_Type,ServerLog_ServerName) VALUES (" &
                 "@1," & 0 & "," & CInt(type) & ",@2" &
-                ")", StorageRestriction.None, logLine, servername)
+                ")", StorageRestriction.Unrestricted, logLine, servername)
             sg.Commit()
         Catch exx As Exception
         Finally
@@ -627,13 +627,13 @@ Friend Class Portal
                 sql &= ",@" & prms.Length
             End If
             sql &= ")"
-            sg.Execute(sql, StorageRestriction.None, prms)
+            sg.Execute(sql, StorageRestriction.Unrestricted, prms)
         Catch ex As Exception
             BW2Global.Application.logError("PostServerEvent: " & ex.Message & vbNewLine & ex.StackTrace)
         End Try
     End Sub
 
-    Friend Sub WriteMutation(ByVal sg As Transactions.StorageGroup, ByVal itemID As Long, ByVal boid As Long, ByVal MutType As DBMutationType, Optional ByVal TrackMutationType As TrackMutationType = TrackMutationType.All)
+    Friend Sub WriteMutation(ByVal sg As Transactions.StorageGroup, ByVal itemID As Long, ByVal boid As Long, ByVal MutType As DBMutationType, Optional ByVal TrackMutationType As TrackMutationType = TrackMutationType.Version)
         sg.Execute("INSERT INTO tbw2Mutations (Mutation_Item_ID, Mutation_Item_BOID, Mutation_Session_ID, Mutation_CacheRelated, Mutation_Type ) VALUES (" & itemID & "," & boid & "," & 0 & "," & 1 & "," & CInt(MutType) & ")")
         ' @@IDENTITY is read right after the mutation insert and before the next insert, so
         ' the version is the ID of this mutation row.
@@ -641,15 +641,15 @@ Friend Class Portal
         sg.Execute("INSERT INTO tbw2CacheUpdates (CacheUpdate_Item_ID, CacheUpdate_Item_BOID, CacheUpdate_MutationType) VALUES (" & itemID & ", " & boid & ", " & CByte(MutType) & ")")
         Dim sql As String
         ' An insert only stamps the item's version. Other mutation types always bump
-        ' Item_Mutations. DateAndCounter also sets the date, and All (the default)
+        ' Item_Mutations. LastMutationOnly also sets the date, and Version (the default)
         ' additionally stamps the version.
-        If MutType = DBMutationType.Insert Then
+        If MutType = DBMutationType.Create Then
             sql = "UPDATE tbw2Items SET Item_Version = " & version & " WHERE Item_ID = " & itemID
         Else
             Select Case TrackMutationType
-                Case TrackMutationType.None, TrackMutationType.Counter
+                Case TrackMutationType.None, TrackMutationType.NoTracking
                     sql = "UPDATE tbw2Items SET Item_Mutations = Item_Mutations + 1"
-                Case TrackMutationType.DateAndCounter
+                Case TrackMutationType.LastMutationOnly
                     sql = "UPDATE tbw2Items SET Item_MutationDate = GetDate(), Item_Mutation_Session_ID = " & 0 & ", Item_Mutations = Item_Mutations + 1"
                 Case Else
                     sql = "UPDATE tbw2Items SET Item_Version = " & version & ", Item_MutationDate = GetDate(), Item_Mutation_Session_ID = " & 0 & ", Item_Mutations = Item_Mutations + 1"
@@ -665,9 +665,9 @@ Friend Class Portal
         ' The timestamp is rounded down to the whole minute, so every counter written in one
         ' tick shares the same ServerStatistic_Date. For example, 10:42:05.3 is stored as
         ' 10:42:00.
-        Dim ds As String = Database.ToSQLString(New Date(tstamp.Ticks - tstamp.Ticks Mod 600000000L), DataTypeEnum.DateTime)
+        Dim ds As String = Database.ToSQLString(New Date(tstamp.Ticks - tstamp.Ticks Mod 600000000L), DataTypeEnum.tDate)
         Try
-            sg.Execute("INSERT INTO tpelriVexStatistics (ServerStatistic_Date,ServerStatistic_ServerName,ServerStatistic_CounterType,ServerStatistic_Value) VALUES (" & ds & ",@1," & CInt(CounterType) & "," & value & ")", StorageRestriction.None, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
+            sg.Execute("INSERT INTO tpelriVexStatistics (ServerStatistic_Date,ServerStatistic_ServerName,ServerStatistic_CounterType,ServerStatistic_Value) VALUES (" & ds & ",@1," & CInt(CounterType) & "," & value & ")", StorageRestriction.Unrestricted, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
         Catch ex As Exception
             BW2Global.Application.logError("Failed: INSERT INTO tpelriVexStatistics (ServerStatistic_Date,ServerStatistic_ServerName,ServerStatistic_CounterType,ServerStatistic_Value) VALUES (" & ds & ",@1," & CInt(CounterType) & "," & value & ") with @1=" & Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
             BW2Global.Application.logError(ex.GetType.Name & ": " & ex.Message & vbNewLine & ex.StackTrace)
@@ -676,8 +676,8 @@ Friend Class Portal
     End Sub
 
     Private Sub WriteStatSQL(ByVal sg As Transactions.StorageGroup, ByVal tstamp As Date, ByVal CounterType As Short, ByVal SQLStatement As String)
-        Dim ds As String = Database.ToSQLString(New Date(tstamp.Ticks - tstamp.Ticks Mod 600000000L), DataTypeEnum.DateTime)
-        sg.Execute("INSERT INTO tpelriVexStatistics (ServerStatistic_Date,ServerStatistic_ServerName,ServerStatistic_CounterType,ServerStatistic_Value) VALUES (" & ds & ",@1," & CInt(CounterType) & "," & SQLStatement & ")", StorageRestriction.None, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
+        Dim ds As String = Database.ToSQLString(New Date(tstamp.Ticks - tstamp.Ticks Mod 600000000L), DataTypeEnum.tDate)
+        sg.Execute("INSERT INTO tpelriVexStatistics (ServerStatistic_Date,ServerStatistic_ServerName,ServerStatistic_CounterType,ServerStatistic_Value) VALUES (" & ds & ",@1," & CInt(CounterType) & "," & SQLStatement & ")", StorageRestriction.Unrestricted, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
     End Sub
 
     Private Sub m_StatTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles m_StatTimer.Elapsed
@@ -809,14 +809,14 @@ Friend Class Portal
                 Dim lockInfo() As Object
                 For i = 0 To locks.Count - 1
                     lockInfo = CType(locks(i), Object())
-                    PostServerEvent(sg, ServerEventEnum.ItemUnlocked, CLng(lockInfo.GetValue(0)), CLng(lockInfo.GetValue(1)), CLng(lockInfo.GetValue(2)), Long.MaxValue, "", CLng(lockInfo.GetValue(3)), "")
+                    PostServerEvent(sg, ServerEventEnum.UnlockEvent, CLng(lockInfo.GetValue(0)), CLng(lockInfo.GetValue(1)), CLng(lockInfo.GetValue(2)), Long.MaxValue, "", CLng(lockInfo.GetValue(3)), "")
                     lockInfo = Nothing
                 Next
                 For i = 0 To deadSessions.Count - 1
                     Dim sessionInfo() As Object = CType(deadSessions(i), Object())
                     ' The filter text is 25 characters long, within PostServerEvent's
                     ' 32-character limit, so it is stored with the event.
-                    PostServerEvent(sg, ServerEventEnum.SessionClosed, Long.MaxValue, Long.MaxValue, Long.MaxValue, Long.MaxValue, "SessionKilled_NoLiveTicks", CLng(sessionInfo.GetValue(0)), "")
+                    PostServerEvent(sg, ServerEventEnum.LogoutEvent, Long.MaxValue, Long.MaxValue, Long.MaxValue, Long.MaxValue, "SessionKilled_NoLiveTicks", CLng(sessionInfo.GetValue(0)), "")
                     sg.Execute("UPDATE tbw2Sessions SET Session_End=getdate(), Session_EndedBy_Session_Guid=Session_Guid WHERE Session_ID=" & CStr(sessionInfo.GetValue(0)))
                     sg.Execute("DELETE FROM tbw2ItemsLocks WHERE ItemLock_Session_Guid='" & sessionInfo.GetValue(1).ToString & "' AND ItemLock_SurviveSessionClose=0")
                     sg.Execute("DELETE FROM tbw2LicensesLeases WHERE LicenseLease_Session_Guid = '" & sessionInfo.GetValue(1).ToString & "'")
@@ -864,7 +864,7 @@ Friend Class Portal
         bw.Close()
         ms.Close()
         If key IsNot Nothing Then
-            result = New CryptoProvider().Encrypt(result, key, EncryptionMethod.Aes, CompressionMethod.Deflate, MessageAuthenticationMethod.HmacSha256)
+            result = New CryptoProvider().Encrypt(result, key, EncryptionMethod.Aes, CompressionMethod.DeflateCompression, MessageAuthenticationMethod.HmacSha256)
         End If
         Return result
     End Function
@@ -947,7 +947,7 @@ Friend Class Portal
         ' insert order.
         ht("Previous_ID") = previousID
         data = WriteHashTable(ht, CryptoProvider.PublicKey())
-        sg.Execute("INSERT INTO tpelriVexStates (ServerState_Data) VALUES (@1)", StorageRestriction.None, data)
+        sg.Execute("INSERT INTO tpelriVexStates (ServerState_Data) VALUES (@1)", StorageRestriction.Unrestricted, data)
         sg.Commit()
     End Sub
 
@@ -984,7 +984,7 @@ Friend Class Portal
             If exists Then
                 sg.Execute("UPDATE tpelriVexInfos SET ServerInfo_LiveTickDate=getdate() WHERE ServerInfo_ServerName='" & Replace(Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture), "'", "''") & "'")
             Else
-                sg.Execute("INSERT INTO tpelriVexInfos (ServerInfo_ServerName, ServerInfo_LiveTickDate) VALUES (@1,getdate())", StorageRestriction.None, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
+                sg.Execute("INSERT INTO tpelriVexInfos (ServerInfo_ServerName, ServerInfo_LiveTickDate) VALUES (@1,getdate())", StorageRestriction.Unrestricted, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
             End If
             UpdateServerInfo(sg)
             sg.Commit()
@@ -1250,7 +1250,7 @@ GROUP BY DATEADD(DAY, DATEDIFF(DAY, 0,ServerStatistic_Date), 0), ServerStatistic
                 ",ServerInfo_Perf_WP_CPU=" & CLng(PE) &
                 ",ServerInfo_Perf_WP_Memory=" & CLng(Mem_WP) &
                 ",ServerInfo_Processors=" & CP &
-                " WHERE ServerInfo_ServerName=@1", StorageRestriction.None, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
+                " WHERE ServerInfo_ServerName=@1", StorageRestriction.Unrestricted, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
 
             ' Rows of servers silent for over 3 minutes are removed before the master check. A
             ' vanished master's row and flag are therefore gone and a new master can be
@@ -1269,7 +1269,7 @@ GROUP BY DATEADD(DAY, DATEDIFF(DAY, 0,ServerStatistic_Date), 0), ServerStatistic
                     Exit For
                 Else
                     sg.CloseDataReader()
-                    sg.Execute("UPDATE tpelriVexInfos SET ServerInfo_IsMaster=1 WHERE ServerInfo_ServerName=@1 AND NOT EXISTS(SELECT ServerInfo_ServerName FROM tpelriVexInfos WHERE ServerInfo_IsMaster=1)", StorageRestriction.None, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
+                    sg.Execute("UPDATE tpelriVexInfos SET ServerInfo_IsMaster=1 WHERE ServerInfo_ServerName=@1 AND NOT EXISTS(SELECT ServerInfo_ServerName FROM tpelriVexInfos WHERE ServerInfo_IsMaster=1)", StorageRestriction.Unrestricted, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
                     ServerLog("MASTER changed to: " & Environment.MachineName, ServerLogType.Notification)
                 End If
             Next

@@ -84,7 +84,7 @@ Public Structure PortalInfo
   Default Public ReadOnly Property Item(ByVal key As String) As Object
     Get
       If m_Portal Is Nothing Then Return Nothing
-      Return m_Portal(key)
+      Return m_Portal.Item(key)
     End Get
   End Property
 

@@ -25,9 +25,9 @@ Friend Class ServerEvents
     Dim fieldName() As String = New String() {"ServerEvent_ID",
                                               "ServerEvent_Item_ID", "ServerEvent_Item_BOID", "ServerEvent_Source_ID", "ServerEvent_Destination_ID", "ServerEvent_Type_ID", "ServerEvent_Date",
                                             "ServerEvent_Filter_Text", "ServerEvent_Session_ID", "ServerEvent_Data"}
-    Dim fieldType() As DataTypeEnum = New DataTypeEnum() {DataTypeEnum.ServerEventID,
-                                              DataTypeEnum.ItemIDType, DataTypeEnum.ItemIDType, DataTypeEnum.ItemIDType, DataTypeEnum.ItemIDType, DataTypeEnum.LongInteger, DataTypeEnum.DateTime,
-                                            DataTypeEnum.LongString, DataTypeEnum.ItemIDType, DataTypeEnum.LongString}
+    Dim fieldType() As DataTypeEnum = New DataTypeEnum() {DataTypeEnum.tLong,
+                                              DataTypeEnum.tLong, DataTypeEnum.tLong, DataTypeEnum.tLong, DataTypeEnum.tLong, DataTypeEnum.tInteger, DataTypeEnum.tDate,
+                                            DataTypeEnum.tString, DataTypeEnum.tLong, DataTypeEnum.tString}
 
     Private m_eventsThread As System.Threading.Thread
     ''' <summary>
@@ -306,7 +306,7 @@ Friend Class ServerEvents
             Dim lockedCount As Integer = m_EventTable.Count
             Dim oldest As Long
             Try
-                Dim sgi As StorageGroupInfo = m_Portal.StorageGroupInfo
+                Dim sgi As Transactions.StorageGroupInfo = m_Portal.StorageGroupInfo
                 oldest = Long.MinValue
                 ' By default oldest is the first queued id, so nothing is trimmed unless the
                 ' cleanup below finds a newer minimum.

@@ -11,7 +11,7 @@ Public Class ServerLicenseInfo
     ''' Until this is set to Valid, GetLincenseState returns it unchanged and skips the date
     ''' checks.
     ''' </summary>
-    Private m_permanentErrorState As LicenseState = LicenseState.None
+    Private m_permanentErrorState As LicenseState = LicenseState.Unknown
 
     ''' <summary>
     ''' Creates a new instance of the object.
@@ -46,7 +46,7 @@ Public Class ServerLicenseInfo
     ''' </summary>
     ''' <returns>expired, developement grace, or valid</returns>
     Public Function GetLincenseState() As LicenseState
-        ' Any value other than Valid, including the initial None, wins over the dates.
+        ' Any value other than Valid, including the initial Unknown, wins over the dates.
         If m_permanentErrorState <> LicenseState.Valid Then Return m_permanentErrorState
 
         Dim today As Date = Date.Today
@@ -55,10 +55,10 @@ Public Class ServerLicenseInfo
         If today >= m_validFrom.Date AndAlso today <= m_validTo.Date Then
             Return LicenseState.Valid
         ElseIf m_validFrom <= today AndAlso today < m_validTo.AddDays(1 + m_gracePeriodDays) Then
-            Return LicenseState.DevelopmentGrace
+            Return LicenseState.InGracePeriod
         End If
 
-        Return LicenseState.Expired
+        Return LicenseState.InvalidPeriod
     End Function
 
     Friend Sub SetGracePeriodDays(ByVal value As Integer)

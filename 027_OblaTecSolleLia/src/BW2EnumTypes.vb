@@ -89,6 +89,10 @@ Public Enum StorageRestriction As Byte
     Unrestricted = 0
     LeadingStorage = 1
     NonLeadingStorage = 2
+    ''' <summary>
+    ''' Writes a row whether or not it exists yet; carried out like Unrestricted.
+    ''' </summary>
+    Upsert = 3
 End Enum
 
 Public Enum DBMutationType As Byte
@@ -124,6 +128,8 @@ Public Enum DataTypeEnum As Byte
     tByteArray = 9
     'uniqueID
     tUniqueID = 10
+    'marks the end of a stream of typed values
+    EndOfStream = 255
 End Enum
 
 ''' <summary>
@@ -182,21 +188,28 @@ End Interface 'LogWriter
 Namespace Security
 
     ''' <summary>
-    ''' Each of these three enums has None at 0, which is the default, and its single method at 1.
+    ''' Each of these three enums has None at 0, which is the default, and its first method at 1.
     ''' </summary>
     Public Enum CompressionMethod
         None = 0
         DeflateCompression
+        GZip
     End Enum
 
     Public Enum EncryptionMethod
         None = 0
         RC2_128Bit
+        AES128
+        ''' <summary>AES with a 256-bit key</summary>
+        Aes
+        ''' <summary>the method the portal is set to use</summary>
+        Portal
     End Enum
 
     Public Enum MessageAuthenticationMethod
         None = 0
         SHA1
+        HmacSha256
     End Enum
 
 End Namespace

@@ -21,5 +21,48 @@ Public Class BW2Exception
     Protected Sub New(ByVal info As Runtime.Serialization.SerializationInfo, ByVal context As Runtime.Serialization.StreamingContext)
         MyBase.New(info, context)
     End Sub
+
+    ''' <summary>
+    ''' The object that translates the texts shown for these exceptions (the client sets its start
+    ''' item here); Nothing while none is set.
+    ''' </summary>
+    Public Shared Property Translator As Object
+
+    ''' <summary>
+    ''' Set when the application runs in debug mode.
+    ''' </summary>
+    Public Shared Property Debug As Boolean
+
+    ''' <summary>
+    ''' The title shown with the message; empty by default.
+    ''' </summary>
+    Public Overridable ReadOnly Property Title As String
+        Get
+            Return String.Empty
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' True where the message is shown as an exclamation rather than an error.
+    ''' </summary>
+    Public Overridable ReadOnly Property IsExclamation As Boolean
+        Get
+            Return False
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Writes type, message and stack trace of the exception and of each inner exception.
+    ''' </summary>
+    Public Overloads Shared Sub ToString(ByVal ex As Exception, ByVal sb As System.Text.StringBuilder)
+        Dim level As Integer = 0
+        While ex IsNot Nothing
+            If level > 0 Then sb.AppendLine("Inner Exception " & level & ":")
+            sb.AppendLine(ex.GetType().FullName & ": " & ex.Message)
+            If ex.StackTrace IsNot Nothing Then sb.AppendLine(ex.StackTrace)
+            ex = ex.InnerException
+            level += 1
+        End While
+    End Sub
 End Class
 End Namespace

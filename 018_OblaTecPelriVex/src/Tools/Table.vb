@@ -64,7 +64,7 @@ Namespace Tools
         ''' </summary>
         Friend Shared Function GetTypeSpecificValue(ByVal DataType As DataTypeEnum, ByVal Value As Object) As Object
             Select Case DataType
-                Case DataTypeEnum.Int64
+                Case DataTypeEnum.tLong
                     Dim Var As Int64
                     If Not (TypeOf Value Is DBNull) Then
                         Try
@@ -73,7 +73,7 @@ Namespace Tools
                         End Try
                     End If
                     Return Var
-                Case DataTypeEnum.Int32
+                Case DataTypeEnum.tInteger
                     Dim Var As Int32
                     If Not (TypeOf Value Is DBNull) Then
                         Try
@@ -82,7 +82,7 @@ Namespace Tools
                         End Try
                     End If
                     Return Var
-                Case DataTypeEnum.Int16
+                Case DataTypeEnum.tShort
                     Dim Var As Int16
                     If Not (TypeOf Value Is DBNull) Then
                         Try
@@ -91,7 +91,7 @@ Namespace Tools
                         End Try
                     End If
                     Return Var
-                Case DataTypeEnum.Byte
+                Case DataTypeEnum.tByte
                     Dim Var As Byte
                     If Not (TypeOf Value Is DBNull) Then
                         Try
@@ -100,7 +100,7 @@ Namespace Tools
                         End Try
                     End If
                     Return Var
-                Case DataTypeEnum.[Boolean]
+                Case DataTypeEnum.tBoolean
                     Dim Var As Boolean = False
                     If Not (TypeOf Value Is DBNull) Then
                         Try
@@ -109,7 +109,7 @@ Namespace Tools
                         End Try
                     End If
                     Return Var
-                Case DataTypeEnum.Decimal
+                Case DataTypeEnum.tDecimal
                     Dim Var As Decimal
                     If Not (TypeOf Value Is DBNull) Then
                         Try
@@ -118,7 +118,7 @@ Namespace Tools
                         End Try
                     End If
                     Return Var
-                Case DataTypeEnum.[Double]
+                Case DataTypeEnum.tDouble
                     Dim Var As Double
                     If Not (TypeOf Value Is DBNull) Then
                         Try
@@ -128,13 +128,13 @@ Namespace Tools
                     End If
                     Return Var
                 ' Non-dates, including DBNull and Nothing, become DateTime.MinValue.
-                Case DataTypeEnum.DateTime
+                Case DataTypeEnum.tDate
                     If (IsDate(Value)) Then
                         Return (CType(Value, DateTime))
                     Else
                         Return (DateTime.MinValue)
                     End If
-                Case DataTypeEnum.[String], DataTypeEnum.BWHashedString
+                Case DataTypeEnum.tString, DataTypeEnum.tString
                     Dim var As String = ""
                     If Not (TypeOf Value Is DBNull) Then
                         Try
@@ -143,7 +143,7 @@ Namespace Tools
                         End Try
                     End If
                     Return (var)
-                Case DataTypeEnum.ByteArray
+                Case DataTypeEnum.tByteArray
                     Dim var As Byte() = Nothing
                     If Not (TypeOf Value Is DBNull) Then
                         Try
@@ -324,38 +324,38 @@ Namespace Tools
             If m_T.RowCount <= 0 Then Return BaseRowIndex
             With m_T.Columns(ColumnIndex)
                 Select Case .DataType
-                    Case DataTypeEnum.[String], DataTypeEnum.BWHashedString
+                    Case DataTypeEnum.tString, DataTypeEnum.tString
                         ' Array.IndexOf compares with Equals, so this string match is
                         ' case-sensitive even under Option Compare Text, unlike the = comparison
                         ' in DeleteByValue. The key must convert with CType to the column type, or
                         ' the cast throws.
                         Dim Value As String = CType(key, String)
                         BaseRowIndex = Array.IndexOf(.Storage.Strings, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Int64
+                    Case DataTypeEnum.tLong
                         Dim Value As Int64 = CType(key, Int64)
                         BaseRowIndex = Array.IndexOf(.Storage.Longs, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Int32
+                    Case DataTypeEnum.tInteger
                         Dim Value As Int32 = CType(key, Int32)
                         BaseRowIndex = Array.IndexOf(.Storage.Integers, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Int16
+                    Case DataTypeEnum.tShort
                         Dim Value As Int16 = CType(key, Int16)
                         BaseRowIndex = Array.IndexOf(.Storage.Shorts, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Byte
+                    Case DataTypeEnum.tByte
                         Dim Value As Byte = CType(key, Byte)
                         BaseRowIndex = Array.IndexOf(.Storage.Bytes, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.[Boolean]
+                    Case DataTypeEnum.tBoolean
                         Dim Value As Boolean = CType(key, Boolean)
                         BaseRowIndex = Array.IndexOf(.Storage.Booleans, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.[Double]
+                    Case DataTypeEnum.tDouble
                         Dim Value As Double = CType(key, Double)
                         BaseRowIndex = Array.IndexOf(.Storage.Doubles, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Decimal
+                    Case DataTypeEnum.tDecimal
                         Dim Value As Decimal = CType(key, Decimal)
                         BaseRowIndex = Array.IndexOf(.Storage.Decimals, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.DateTime
+                    Case DataTypeEnum.tDate
                         Dim Value As DateTime = CType(key, DateTime)
                         BaseRowIndex = Array.IndexOf(.Storage.Dates, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.ByteArray
+                    Case DataTypeEnum.tByteArray
                         Throw New ArgumentException("Byte array types not allowed")
                     Case Else
                         Throw New ArgumentException("unknown type")
@@ -372,34 +372,34 @@ Namespace Tools
         Public Function GetBaseRowIndex(ByVal key As Object, ByVal ColumnIndex As Integer) As Integer
             With m_T.Columns(ColumnIndex)
                 Select Case .DataType
-                    Case DataTypeEnum.[String], DataTypeEnum.BWHashedString
+                    Case DataTypeEnum.tString, DataTypeEnum.tString
                         Dim Value As String = CType(key, String)
                         GetBaseRowIndex = Array.IndexOf(.Storage.Strings, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Int64
+                    Case DataTypeEnum.tLong
                         Dim Value As Int64 = CType(key, Int64)
                         GetBaseRowIndex = Array.IndexOf(.Storage.Longs, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Int32
+                    Case DataTypeEnum.tInteger
                         Dim Value As Int32 = CType(key, Int32)
                         GetBaseRowIndex = Array.IndexOf(.Storage.Integers, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Int16
+                    Case DataTypeEnum.tShort
                         Dim Value As Int16 = CType(key, Int16)
                         GetBaseRowIndex = Array.IndexOf(.Storage.Shorts, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Byte
+                    Case DataTypeEnum.tByte
                         Dim Value As Byte = CType(key, Byte)
                         GetBaseRowIndex = Array.IndexOf(.Storage.Bytes, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.[Boolean]
+                    Case DataTypeEnum.tBoolean
                         Dim Value As Boolean = CType(key, Boolean)
                         GetBaseRowIndex = Array.IndexOf(.Storage.Booleans, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.[Double]
+                    Case DataTypeEnum.tDouble
                         Dim Value As Double = CType(key, Double)
                         GetBaseRowIndex = Array.IndexOf(.Storage.Doubles, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.Decimal
+                    Case DataTypeEnum.tDecimal
                         Dim Value As Decimal = CType(key, Decimal)
                         GetBaseRowIndex = Array.IndexOf(.Storage.Decimals, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.DateTime
+                    Case DataTypeEnum.tDate
                         Dim Value As DateTime = CType(key, DateTime)
                         GetBaseRowIndex = Array.IndexOf(.Storage.Dates, Value, 0, m_T.BaseRowCount)
-                    Case DataTypeEnum.ByteArray
+                    Case DataTypeEnum.tByteArray
                         Throw New ArgumentException("Byte array types not allowed")
                     Case Else
                         Throw New ArgumentException("unknown type")
@@ -422,11 +422,11 @@ Namespace Tools
                 For BaseRowIndex = 0 To .BaseRowCount - 1
                     Bl = False
                     Select Case .Columns(ColIndex).DataType
-                        Case DataTypeEnum.[Boolean] : Bl = .Columns(ColIndex).Storage.Booleans(BaseRowIndex) = CType(Value, Boolean)
-                        Case DataTypeEnum.Byte : Bl = .Columns(ColIndex).Storage.Bytes(BaseRowIndex) = CType(Value, Byte)
+                        Case DataTypeEnum.tBoolean : Bl = .Columns(ColIndex).Storage.Booleans(BaseRowIndex) = CType(Value, Boolean)
+                        Case DataTypeEnum.tByte : Bl = .Columns(ColIndex).Storage.Bytes(BaseRowIndex) = CType(Value, Byte)
                         ' Two byte arrays match only when their lengths agree and every element
                         ' agrees.
-                        Case DataTypeEnum.ByteArray
+                        Case DataTypeEnum.tByteArray
                             Dim o As Byte() = CType(Value, Byte())
                             Dim o2 As Byte() = CType(.Columns(ColIndex).Storage.ByteArrays(BaseRowIndex), Byte())
                             If o.Length = o2.Length Then
@@ -440,13 +440,13 @@ Namespace Tools
                             Else
                                 Bl = False
                             End If
-                        Case DataTypeEnum.DateTime : Bl = (.Columns(ColIndex).Storage.Dates(BaseRowIndex) = CType(Value, DateTime))
-                        Case DataTypeEnum.Decimal : Bl = (.Columns(ColIndex).Storage.Decimals(BaseRowIndex) = CType(Value, Decimal))
-                        Case DataTypeEnum.[Double] : Bl = (.Columns(ColIndex).Storage.Doubles(BaseRowIndex) = CType(Value, Double))
-                        Case DataTypeEnum.Int32 : Bl = (.Columns(ColIndex).Storage.Integers(BaseRowIndex) = CType(Value, Int32))
-                        Case DataTypeEnum.Int64 : Bl = (.Columns(ColIndex).Storage.Longs(BaseRowIndex) = CType(Value, Int64))
-                        Case DataTypeEnum.Int16 : Bl = (.Columns(ColIndex).Storage.Shorts(BaseRowIndex) = CType(Value, Int16))
-                        Case DataTypeEnum.[String], DataTypeEnum.BWHashedString : Bl = (.Columns(ColIndex).Storage.Strings(BaseRowIndex) = CType(Value, String))
+                        Case DataTypeEnum.tDate : Bl = (.Columns(ColIndex).Storage.Dates(BaseRowIndex) = CType(Value, DateTime))
+                        Case DataTypeEnum.tDecimal : Bl = (.Columns(ColIndex).Storage.Decimals(BaseRowIndex) = CType(Value, Decimal))
+                        Case DataTypeEnum.tDouble : Bl = (.Columns(ColIndex).Storage.Doubles(BaseRowIndex) = CType(Value, Double))
+                        Case DataTypeEnum.tInteger : Bl = (.Columns(ColIndex).Storage.Integers(BaseRowIndex) = CType(Value, Int32))
+                        Case DataTypeEnum.tLong : Bl = (.Columns(ColIndex).Storage.Longs(BaseRowIndex) = CType(Value, Int64))
+                        Case DataTypeEnum.tShort : Bl = (.Columns(ColIndex).Storage.Shorts(BaseRowIndex) = CType(Value, Int16))
+                        Case DataTypeEnum.tString, DataTypeEnum.tString : Bl = (.Columns(ColIndex).Storage.Strings(BaseRowIndex) = CType(Value, String))
                     End Select
                     If Bl Then
                         .RemoveRow(BaseRowIndex)
@@ -477,29 +477,29 @@ Namespace Tools
                     If Found Then
                         With .Columns(LocalColIndex)
                             Select Case .DataType
-                                Case DataTypeEnum.[String], DataTypeEnum.BWHashedString
+                                Case DataTypeEnum.tString, DataTypeEnum.tString
                                     Try : .Storage.Strings(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), String) : Catch : .Storage.Strings(RowIndex) = "" : End Try
-                                Case DataTypeEnum.Int64
+                                Case DataTypeEnum.tLong
                                     Try : .Storage.Longs(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), Int64) : Catch : .Storage.Longs(RowIndex) = 0 : End Try
-                                Case DataTypeEnum.Int32
+                                Case DataTypeEnum.tInteger
                                     Try : .Storage.Integers(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), Int32) : Catch : .Storage.Integers(RowIndex) = 0 : End Try
-                                Case DataTypeEnum.Int16
+                                Case DataTypeEnum.tShort
                                     Try : .Storage.Shorts(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), Int16) : Catch : .Storage.Shorts(RowIndex) = 0 : End Try
-                                Case DataTypeEnum.Byte
+                                Case DataTypeEnum.tByte
                                     Try : .Storage.Bytes(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), Byte) : Catch : .Storage.Bytes(RowIndex) = 0 : End Try
-                                Case DataTypeEnum.[Boolean]
+                                Case DataTypeEnum.tBoolean
                                     Try : .Storage.Booleans(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), Boolean) : Catch : .Storage.Booleans(RowIndex) = True : End Try
-                                Case DataTypeEnum.[Double]
+                                Case DataTypeEnum.tDouble
                                     Try : .Storage.Doubles(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), Double) : Catch : .Storage.Doubles(RowIndex) = 0 : End Try
-                                Case DataTypeEnum.Decimal
+                                Case DataTypeEnum.tDecimal
                                     Try : .Storage.Decimals(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), Decimal) : Catch : .Storage.Decimals(RowIndex) = 0 : End Try
-                                Case DataTypeEnum.DateTime
+                                Case DataTypeEnum.tDate
                                     If IsDate(Table.GetValue(0, Cols.Column(ColIndex).m_Index)) Then
                                         .Storage.Dates(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), DateTime)
                                     Else
                                         .Storage.Dates(RowIndex) = Nothing
                                     End If
-                                Case DataTypeEnum.ByteArray
+                                Case DataTypeEnum.tByteArray
                                     Try : .Storage.ByteArrays(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), Byte()) : Catch : Dim B() As Byte = {} : .Storage.ByteArrays(RowIndex) = B : End Try
                             End Select
                             If .ChildCount > 0 Then
@@ -525,12 +525,12 @@ Namespace Tools
         ''' </summary>
         Public Shared Function DatatypeFromPropertyType(ByVal d As Integer) As DataTypeEnum
             Select Case d
-                Case 4 : Return DataTypeEnum.[Boolean]
-                Case 9, 10 : Return DataTypeEnum.ByteArray
-                Case 7 : Return DataTypeEnum.DateTime
-                Case 3 : Return DataTypeEnum.Decimal
-                Case 2, 5 : Return (DataTypeEnum.Int64)
-                Case Else : Return DataTypeEnum.[String]
+                Case 4 : Return DataTypeEnum.tBoolean
+                Case 9, 10 : Return DataTypeEnum.tByteArray
+                Case 7 : Return DataTypeEnum.tDate
+                Case 3 : Return DataTypeEnum.tDecimal
+                Case 2, 5 : Return (DataTypeEnum.tLong)
+                Case Else : Return DataTypeEnum.tString
             End Select
         End Function
 
@@ -557,7 +557,7 @@ Namespace Tools
             End If
             For ColIndex = 0 To m_T.ColumnCount - 1
                 If m_T.Columns(ColIndex).Name.StartsWith("stream_", StringComparison.InvariantCultureIgnoreCase) OrElse String.Equals(m_T.Columns(ColIndex).Name, "itempropertystream_values", StringComparison.InvariantCultureIgnoreCase) Then
-                    If m_T.Columns(ColIndex).DataType = DataTypeEnum.ByteArray Then
+                    If m_T.Columns(ColIndex).DataType = DataTypeEnum.tByteArray Then
                         ' NameStrict is true exactly when a definition table was passed.
                         ExtractStreamColumn(tb, ColIndex, (Not tbDef Is Nothing))
                     Else
@@ -592,34 +592,34 @@ Namespace Tools
             ColIndex = tb.Columns.Column(m_T.Columns(Index).Name).Index
             tb.m_T.Columns(ColIndex).IDColumn = m_T.Columns(Index).IDColumn
             Select Case m_T.Columns(Index).DataType
-                Case DataTypeEnum.[Boolean]
+                Case DataTypeEnum.tBoolean
                     tb.m_T.Columns(ColIndex).Storage.Booleans = New Boolean(m_T.Columns(Index).Storage.Booleans.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.Booleans, tb.m_T.Columns(ColIndex).Storage.Booleans, m_T.Columns(Index).Storage.Booleans.Length)
-                Case DataTypeEnum.Byte
+                Case DataTypeEnum.tByte
                     tb.m_T.Columns(ColIndex).Storage.Bytes = New Byte(m_T.Columns(Index).Storage.Bytes.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.Bytes, tb.m_T.Columns(ColIndex).Storage.Bytes, m_T.Columns(Index).Storage.Bytes.Length)
-                Case DataTypeEnum.ByteArray
+                Case DataTypeEnum.tByteArray
                     tb.m_T.Columns(ColIndex).Storage.ByteArrays = New Object(m_T.Columns(Index).Storage.ByteArrays.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.ByteArrays, tb.m_T.Columns(ColIndex).Storage.ByteArrays, m_T.Columns(Index).Storage.ByteArrays.Length)
-                Case DataTypeEnum.DateTime
+                Case DataTypeEnum.tDate
                     tb.m_T.Columns(ColIndex).Storage.Dates = New DateTime(m_T.Columns(Index).Storage.Dates.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.Dates, tb.m_T.Columns(ColIndex).Storage.Dates, m_T.Columns(Index).Storage.Dates.Length)
-                Case DataTypeEnum.Decimal
+                Case DataTypeEnum.tDecimal
                     tb.m_T.Columns(ColIndex).Storage.Decimals = New Decimal(m_T.Columns(Index).Storage.Decimals.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.Decimals, tb.m_T.Columns(ColIndex).Storage.Decimals, m_T.Columns(Index).Storage.Decimals.Length)
-                Case DataTypeEnum.[Double]
+                Case DataTypeEnum.tDouble
                     tb.m_T.Columns(ColIndex).Storage.Doubles = New Double(m_T.Columns(Index).Storage.Doubles.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.Doubles, tb.m_T.Columns(ColIndex).Storage.Doubles, m_T.Columns(Index).Storage.Doubles.Length)
-                Case DataTypeEnum.Int32
+                Case DataTypeEnum.tInteger
                     tb.m_T.Columns(ColIndex).Storage.Integers = New Int32(m_T.Columns(Index).Storage.Integers.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.Integers, tb.m_T.Columns(ColIndex).Storage.Integers, m_T.Columns(Index).Storage.Integers.Length)
-                Case DataTypeEnum.Int64
+                Case DataTypeEnum.tLong
                     tb.m_T.Columns(ColIndex).Storage.Longs = New Int64(m_T.Columns(Index).Storage.Longs.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.Longs, tb.m_T.Columns(ColIndex).Storage.Longs, m_T.Columns(Index).Storage.Longs.Length)
-                Case DataTypeEnum.Int16
+                Case DataTypeEnum.tShort
                     tb.m_T.Columns(ColIndex).Storage.Shorts = New Int16(m_T.Columns(Index).Storage.Shorts.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.Shorts, tb.m_T.Columns(ColIndex).Storage.Shorts, m_T.Columns(Index).Storage.Shorts.Length)
-                Case DataTypeEnum.[String], DataTypeEnum.BWHashedString
+                Case DataTypeEnum.tString, DataTypeEnum.tString
                     tb.m_T.Columns(ColIndex).Storage.Strings = New String(m_T.Columns(Index).Storage.Strings.GetUpperBound(0)) {}
                     Array.Copy(m_T.Columns(Index).Storage.Strings, tb.m_T.Columns(ColIndex).Storage.Strings, m_T.Columns(Index).Storage.Strings.Length)
             End Select
@@ -772,31 +772,31 @@ Namespace Tools
             If ColumnIndex < 0 OrElse ColumnIndex >= m_T.ColumnCount Then Throw New ArgumentException("Invalid ColumnIndex")
             With m_T.Columns(ColumnIndex)
                 Select Case .DataType
-                    Case DataTypeEnum.[String], DataTypeEnum.BWHashedString
+                    Case DataTypeEnum.tString, DataTypeEnum.tString
                         Try : .Storage.Strings(m_T.SortOrder(RowIndex)) = CType(Value, String) : Catch : .Storage.Strings(m_T.SortOrder(RowIndex)) = "" : End Try
-                    Case DataTypeEnum.Int64
+                    Case DataTypeEnum.tLong
                         Try : .Storage.Longs(m_T.SortOrder(RowIndex)) = CType(Value, Int64) : Catch : .Storage.Longs(m_T.SortOrder(RowIndex)) = 0 : End Try
-                    Case DataTypeEnum.Int32
+                    Case DataTypeEnum.tInteger
                         Try : .Storage.Integers(m_T.SortOrder(RowIndex)) = CType(Value, Int32) : Catch : .Storage.Integers(m_T.SortOrder(RowIndex)) = 0 : End Try
-                    Case DataTypeEnum.Int16
+                    Case DataTypeEnum.tShort
                         Try : .Storage.Shorts(m_T.SortOrder(RowIndex)) = CType(Value, Int16) : Catch : .Storage.Shorts(m_T.SortOrder(RowIndex)) = 0 : End Try
-                    Case DataTypeEnum.Byte
+                    Case DataTypeEnum.tByte
                         Try : .Storage.Bytes(m_T.SortOrder(RowIndex)) = CType(Value, Byte) : Catch : .Storage.Bytes(m_T.SortOrder(RowIndex)) = 0 : End Try
-                    Case DataTypeEnum.[Boolean]
+                    Case DataTypeEnum.tBoolean
                         Try : .Storage.Booleans(m_T.SortOrder(RowIndex)) = CType(Value, Boolean) : Catch : .Storage.Booleans(m_T.SortOrder(RowIndex)) = True : End Try
-                    Case DataTypeEnum.[Double]
+                    Case DataTypeEnum.tDouble
                         Try : .Storage.Doubles(m_T.SortOrder(RowIndex)) = CType(Value, Double) : Catch : .Storage.Doubles(m_T.SortOrder(RowIndex)) = 0 : End Try
-                    Case DataTypeEnum.Decimal
+                    Case DataTypeEnum.tDecimal
                         Try : .Storage.Decimals(m_T.SortOrder(RowIndex)) = CType(Value, Decimal) : Catch : .Storage.Decimals(m_T.SortOrder(RowIndex)) = 0 : End Try
                     ' Anything IsDate rejects, including DBNull and Nothing, is stored as Nothing,
                     ' which for DateTime is DateTime.MinValue.
-                    Case DataTypeEnum.DateTime
+                    Case DataTypeEnum.tDate
                         If IsDate(Value) Then
                             .Storage.Dates(m_T.SortOrder(RowIndex)) = CType(Value, DateTime)
                         Else
                             .Storage.Dates(m_T.SortOrder(RowIndex)) = Nothing
                         End If
-                    Case DataTypeEnum.ByteArray
+                    Case DataTypeEnum.tByteArray
                         Try : .Storage.ByteArrays(m_T.SortOrder(RowIndex)) = CType(Value, Byte()) : Catch : Dim B() As Byte = {} : .Storage.ByteArrays(m_T.SortOrder(RowIndex)) = B : End Try
                 End Select
                 ' Child columns derive from this one, so they are recomputed for the same base row
@@ -833,25 +833,25 @@ Namespace Tools
             End If
             With m_T.Columns(ColumnIndex)
                 Select Case .DataType
-                    Case DataTypeEnum.[String], DataTypeEnum.BWHashedString
+                    Case DataTypeEnum.tString, DataTypeEnum.tString
                         Return (.Storage.Strings(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.Int64
+                    Case DataTypeEnum.tLong
                         Return (.Storage.Longs(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.Int32
+                    Case DataTypeEnum.tInteger
                         Return (.Storage.Integers(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.Int16
+                    Case DataTypeEnum.tShort
                         Return (.Storage.Shorts(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.Byte
+                    Case DataTypeEnum.tByte
                         Return (.Storage.Bytes(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.[Boolean]
+                    Case DataTypeEnum.tBoolean
                         Return (.Storage.Booleans(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.[Double]
+                    Case DataTypeEnum.tDouble
                         Return (.Storage.Doubles(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.Decimal
+                    Case DataTypeEnum.tDecimal
                         Return (.Storage.Decimals(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.DateTime
+                    Case DataTypeEnum.tDate
                         Return (.Storage.Dates(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.ByteArray
+                    Case DataTypeEnum.tByteArray
                         Return (.Storage.ByteArrays(m_T.SortOrder(RowIndex)))
                 End Select
             End With
@@ -889,25 +889,25 @@ Namespace Tools
             End If
             With m_T.Columns(ColumnIndex)
                 Select Case .DataType
-                    Case DataTypeEnum.[String], DataTypeEnum.BWHashedString
+                    Case DataTypeEnum.tString, DataTypeEnum.tString
                         Return (.Storage.Strings(m_T.SortOrder(RowIndex)))
-                    Case DataTypeEnum.Int64
+                    Case DataTypeEnum.tLong
                         Return (Format(.Storage.Longs(m_T.SortOrder(RowIndex)), .ValueFormat))
-                    Case DataTypeEnum.Int32
+                    Case DataTypeEnum.tInteger
                         Return (Format(.Storage.Integers(m_T.SortOrder(RowIndex)), .ValueFormat))
-                    Case DataTypeEnum.Int16
+                    Case DataTypeEnum.tShort
                         Return (Format(.Storage.Shorts(m_T.SortOrder(RowIndex)), .ValueFormat))
-                    Case DataTypeEnum.Byte
+                    Case DataTypeEnum.tByte
                         Return (Format(.Storage.Bytes(m_T.SortOrder(RowIndex)), .ValueFormat))
-                    Case DataTypeEnum.[Boolean]
+                    Case DataTypeEnum.tBoolean
                         Return (Format(.Storage.Booleans(m_T.SortOrder(RowIndex)), .ValueFormat))
-                    Case DataTypeEnum.[Double]
+                    Case DataTypeEnum.tDouble
                         Return (Format(.Storage.Doubles(m_T.SortOrder(RowIndex)), .ValueFormat))
-                    Case DataTypeEnum.Decimal
+                    Case DataTypeEnum.tDecimal
                         Return (Format(.Storage.Decimals(m_T.SortOrder(RowIndex)), .ValueFormat))
-                    Case DataTypeEnum.DateTime
+                    Case DataTypeEnum.tDate
                         Return (Format(.Storage.Dates(m_T.SortOrder(RowIndex)), .ValueFormat))
-                    Case DataTypeEnum.ByteArray
+                    Case DataTypeEnum.tByteArray
                         Return ("[Binary]")
                 End Select
             End With

@@ -121,34 +121,34 @@ Namespace Tools
             For cn As Integer = 0 To ColumnCount - 1
                 With Columns(cn).Storage
                     Select Case Columns(cn).DataType
-                        Case DataTypeEnum.stBoolean
+                        Case DataTypeEnum.tBoolean
                             Array.Copy(.Booleans, RowIndex + 1, .Booleans, RowIndex, BaseRowCount - 1 - RowIndex)
                             .Booleans(BaseRowCount - 1) = False
-                        Case DataTypeEnum.stByte
+                        Case DataTypeEnum.tByte
                             Array.Copy(.Bytes, RowIndex + 1, .Bytes, RowIndex, BaseRowCount - 1 - RowIndex)
                             .Bytes(BaseRowCount - 1) = 0
-                        Case DataTypeEnum.stDate
+                        Case DataTypeEnum.tDate
                             Array.Copy(.Dates, RowIndex + 1, .Dates, RowIndex, BaseRowCount - 1 - RowIndex)
                             .Dates(BaseRowCount - 1) = New Date
-                        Case DataTypeEnum.stDecimal
+                        Case DataTypeEnum.tDecimal
                             Array.Copy(.Decimals, RowIndex + 1, Columns(cn).Storage.Decimals, RowIndex, BaseRowCount - 1 - RowIndex)
                             .Decimals(BaseRowCount - 1) = 0
-                        Case DataTypeEnum.stDouble
+                        Case DataTypeEnum.tDouble
                             Array.Copy(.Doubles, RowIndex + 1, .Doubles, RowIndex, BaseRowCount - 1 - RowIndex)
                             .Doubles(BaseRowCount - 1) = 0
-                        Case DataTypeEnum.stInt32
+                        Case DataTypeEnum.tInteger
                             Array.Copy(.Integers, RowIndex + 1, .Integers, RowIndex, BaseRowCount - 1 - RowIndex)
                             .Integers(BaseRowCount - 1) = 0
-                        Case DataTypeEnum.stInt64
+                        Case DataTypeEnum.tLong
                             Array.Copy(.Longs, RowIndex + 1, .Longs, RowIndex, BaseRowCount - 1 - RowIndex)
                             .Longs(BaseRowCount - 1) = 0
-                        Case DataTypeEnum.stByteArray
+                        Case DataTypeEnum.tByteArray
                             Array.Copy(.ByteArrays, RowIndex + 1, .ByteArrays, RowIndex, BaseRowCount - 1 - RowIndex)
                             .ByteArrays(BaseRowCount - 1) = Nothing
-                        Case DataTypeEnum.stInt16
+                        Case DataTypeEnum.tShort
                             Array.Copy(.Shorts, RowIndex + 1, .Shorts, RowIndex, BaseRowCount - 1 - RowIndex)
                             .Shorts(BaseRowCount - 1) = 0
-                        Case DataTypeEnum.stString, DataTypeEnum.stGUIDString
+                        Case DataTypeEnum.tString, DataTypeEnum.tUniqueID
                             Array.Copy(.Strings, RowIndex + 1, .Strings, RowIndex, BaseRowCount - 1 - RowIndex)
                             .Strings(BaseRowCount - 1) = ""
                     End Select
@@ -257,7 +257,7 @@ Namespace Tools
                     End If
                     If Not hit Then Return False
                 Else
-                    If Filters(f).UseValueFormat AndAlso Columns(index).DataType = DataTypeEnum.stDate Then
+                    If Filters(f).UseValueFormat AndAlso Columns(index).DataType = DataTypeEnum.tDate Then
                         If Not IsDate(IntV) Then Return False
                         If Not FilterColumn(RowIndex, index, Filters(f).Value, Filters(f).Operator, Filters(f).Complement, Filters(f).UseValueFormat) Then Return False
                     Else
@@ -332,7 +332,7 @@ Namespace Tools
             Dim c As ColumnStructure = Columns(ColumnIndex)
 
             Select Case c.DataType
-                Case DataTypeEnum.stBoolean
+                Case DataTypeEnum.tBoolean
                     Dim bCompareValue As String = ""
                     If UseValueFormat Then
                         bCompareValue = Format(c.Storage.Booleans(RowIndex), c.ValueFormat)
@@ -349,10 +349,10 @@ Namespace Tools
                             AsInvalid = True
                     End Select
                 ' Byte array cells cannot be compared and always count as invalid.
-                Case DataTypeEnum.stByteArray
+                Case DataTypeEnum.tByteArray
                     retVal = True
                     AsInvalid = True
-                Case DataTypeEnum.stDate
+                Case DataTypeEnum.tDate
                     Dim DateValue As Date = c.Storage.Dates(RowIndex)
                     Dim DateStr As String = ""
                     ' A default date (Ticks 0) counts as no value and is treated as invalid.
@@ -371,7 +371,7 @@ Namespace Tools
                     Else
                         retVal = Compare(DateStr, CompareValue, [Operator], AsInvalid, True)
                     End If
-                Case DataTypeEnum.stDouble, DataTypeEnum.stInt16, DataTypeEnum.stInt32, DataTypeEnum.stInt64, DataTypeEnum.stDecimal, DataTypeEnum.stByte
+                Case DataTypeEnum.tDouble, DataTypeEnum.tShort, DataTypeEnum.tInteger, DataTypeEnum.tLong, DataTypeEnum.tDecimal, DataTypeEnum.tByte
                     Dim ValueStr As String = ""
                     Dim CompareValue As String = If(Value, "")
                     Dim outformat As String = ""
@@ -382,17 +382,17 @@ Namespace Tools
                         outformat = c.ValueFormat
                     End If
                     Select Case c.DataType
-                        Case DataTypeEnum.stInt64
+                        Case DataTypeEnum.tLong
                             ValueStr = Format(c.Storage.Longs(RowIndex), outformat)
-                        Case DataTypeEnum.stInt32
+                        Case DataTypeEnum.tInteger
                             ValueStr = Format(c.Storage.Integers(RowIndex), outformat)
-                        Case DataTypeEnum.stInt16
+                        Case DataTypeEnum.tShort
                             ValueStr = Format(c.Storage.Shorts(RowIndex), outformat)
-                        Case DataTypeEnum.stDouble
+                        Case DataTypeEnum.tDouble
                             ValueStr = Format(c.Storage.Doubles(RowIndex), outformat)
-                        Case DataTypeEnum.stDecimal
+                        Case DataTypeEnum.tDecimal
                             ValueStr = Format(c.Storage.Decimals(RowIndex), outformat)
-                        Case DataTypeEnum.stByte
+                        Case DataTypeEnum.tByte
                             ValueStr = Format(c.Storage.Bytes(RowIndex), outformat)
                     End Select
                     If ValueStr = "" Then
@@ -401,7 +401,7 @@ Namespace Tools
                         retVal = Compare(ValueStr, CompareValue, [Operator], AsInvalid, True)
                     End If
 
-                Case DataTypeEnum.stGUIDString, DataTypeEnum.stString
+                Case DataTypeEnum.tUniqueID, DataTypeEnum.tString
                     Dim ValueStr As String = ""
                     Dim CompareValue As String = If(Value, "")
 
@@ -412,7 +412,7 @@ Namespace Tools
                     End If
                     ' An empty GUID string is treated as invalid, while an empty plain string is
                     ' compared like any other value.
-                    If ValueStr = "" AndAlso c.DataType = DataTypeEnum.stGUIDString Then
+                    If ValueStr = "" AndAlso c.DataType = DataTypeEnum.tUniqueID Then
                         AsInvalid = True
                     Else
                         retVal = Compare(ValueStr, CompareValue, [Operator], AsInvalid, True)
@@ -546,28 +546,28 @@ Namespace Tools
                     ' Int64 values above 2^53 can lose precision as Double, so 9007199254740993
                     ' and 9007199254740992 compare as equal. Types not listed here leave both
                     ' values 0, so those rows compare as equal.
-                    Case DataTypeEnum.stInt64
+                    Case DataTypeEnum.tLong
                         d1 = .Longs(Cursor1)
                         d2 = .Longs(Cursor2)
-                    Case DataTypeEnum.stInt32
+                    Case DataTypeEnum.tInteger
                         d1 = .Integers(Cursor1)
                         d2 = .Integers(Cursor2)
-                    Case DataTypeEnum.stInt16
+                    Case DataTypeEnum.tShort
                         d1 = .Shorts(Cursor1)
                         d2 = .Shorts(Cursor2)
-                    Case DataTypeEnum.stByte
+                    Case DataTypeEnum.tByte
                         d1 = .Bytes(Cursor1)
                         d2 = .Bytes(Cursor2)
-                    Case DataTypeEnum.stDouble
+                    Case DataTypeEnum.tDouble
                         d1 = .Doubles(Cursor1)
                         d2 = .Doubles(Cursor2)
-                    Case DataTypeEnum.stDecimal
+                    Case DataTypeEnum.tDecimal
                         d1 = Decimal.ToDouble(.Decimals(Cursor1))
                         d2 = Decimal.ToDouble(.Decimals(Cursor2))
-                    Case DataTypeEnum.stDate
+                    Case DataTypeEnum.tDate
                         d1 = .Dates(Cursor1).Ticks
                         d2 = .Dates(Cursor2).Ticks
-                    Case DataTypeEnum.stString
+                    Case DataTypeEnum.tString
                         ' Non-numeric text counts as 0. IsNumeric and CDbl use the current
                         ' culture.
                         If IsNumeric(.Strings(Cursor1)) Then : d1 = CDbl(.Strings(Cursor1)) : Else : d1 = 0 : End If
@@ -589,7 +589,7 @@ Namespace Tools
             With Columns(Index).Storage
                 Select Case Columns(Index).DataType
                     ' Option Compare Text makes this comparison case-insensitive.
-                    Case DataTypeEnum.stString, DataTypeEnum.stGUIDString
+                    Case DataTypeEnum.tString, DataTypeEnum.tUniqueID
                         If .Strings(Cursor1) < .Strings(Cursor2) Then
                             Return -1
                         ElseIf .Strings(Cursor1) = .Strings(Cursor2) Then
@@ -597,7 +597,7 @@ Namespace Tools
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.stInt64
+                    Case DataTypeEnum.tLong
                         If .Longs(Cursor1) < .Longs(Cursor2) Then
                             Return -1
                         ElseIf .Longs(Cursor1) = .Longs(Cursor2) Then
@@ -605,7 +605,7 @@ Namespace Tools
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.stInt32
+                    Case DataTypeEnum.tInteger
                         If .Integers(Cursor1) < .Integers(Cursor2) Then
                             Return -1
                         ElseIf .Integers(Cursor1) = .Integers(Cursor2) Then
@@ -613,7 +613,7 @@ Namespace Tools
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.stInt16
+                    Case DataTypeEnum.tShort
                         If .Shorts(Cursor1) < .Shorts(Cursor2) Then
                             Return -1
                         ElseIf .Shorts(Cursor1) = .Shorts(Cursor2) Then
@@ -621,7 +621,7 @@ Namespace Tools
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.stByte
+                    Case DataTypeEnum.tByte
                         If (.Bytes(Cursor1) < .Bytes(Cursor2)) Then
                             Return -1
                         ElseIf .Bytes(Cursor1) = .Bytes(Cursor2) Then
@@ -629,7 +629,7 @@ Namespace Tools
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.stBoolean
+                    Case DataTypeEnum.tBoolean
                         ' False sorts before True.
                         If Not .Booleans(Cursor1) AndAlso .Booleans(Cursor2) Then
                             Return -1
@@ -638,7 +638,7 @@ Namespace Tools
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.stDouble
+                    Case DataTypeEnum.tDouble
                         If .Doubles(Cursor1) < .Doubles(Cursor2) Then
                             Return -1
                         ElseIf .Doubles(Cursor1) = .Doubles(Cursor2) Then
@@ -646,7 +646,7 @@ Namespace Tools
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.stDecimal
+                    Case DataTypeEnum.tDecimal
                         If .Decimals(Cursor1) < .Decimals(Cursor2) Then
                             Return -1
                         ElseIf .Decimals(Cursor1) = .Decimals(Cursor2) Then
@@ -654,7 +654,7 @@ Namespace Tools
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.stDate
+                    Case DataTypeEnum.tDate
                         If .Dates(Cursor1) < .Dates(Cursor2) Then
                             Return -1
                         ElseIf .Dates(Cursor1) = .Dates(Cursor2) Then
@@ -662,7 +662,7 @@ Namespace Tools
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.stByteArray
+                    Case DataTypeEnum.tByteArray
                         ' Byte arrays are ordered by length only.
                         If CType(.ByteArrays(Cursor1), Byte()).Length < CType(.ByteArrays(Cursor2), Byte()).Length Then
                             Return -1
@@ -730,28 +730,28 @@ Namespace Tools
                             Dim s1 As String = ""
                             Dim s2 As String = ""
                             Select Case Columns(s).DataType
-                                Case DataTypeEnum.stInt64
+                                Case DataTypeEnum.tLong
                                     ' Numbers are converted to text implicitly and then compared
                                     ' as text, so 10 sorts before 9. Types not listed here leave
                                     ' both strings "", so those rows compare as equal.
                                     s1 = .Longs(Cursor1)
                                     s2 = .Longs(Cursor2)
-                                Case DataTypeEnum.stInt32
+                                Case DataTypeEnum.tInteger
                                     s1 = .Integers(Cursor1)
                                     s2 = .Integers(Cursor2)
-                                Case DataTypeEnum.stInt16
+                                Case DataTypeEnum.tShort
                                     s1 = .Shorts(Cursor1)
                                     s2 = .Shorts(Cursor2)
-                                Case DataTypeEnum.stByte
+                                Case DataTypeEnum.tByte
                                     s1 = .Bytes(Cursor1)
                                     s2 = .Bytes(Cursor2)
-                                Case DataTypeEnum.stDouble
+                                Case DataTypeEnum.tDouble
                                     s1 = .Doubles(Cursor1)
                                     s2 = .Doubles(Cursor2)
-                                Case DataTypeEnum.stDecimal
+                                Case DataTypeEnum.tDecimal
                                     s1 = .Decimals(Cursor1)
                                     s2 = .Decimals(Cursor2)
-                                Case DataTypeEnum.stDate
+                                Case DataTypeEnum.tDate
                                     ' A default date (Ticks 0) becomes "", so in ascending order
                                     ' it sorts before every real date.
                                     If .Dates(Cursor1).Ticks = 0 Then
@@ -764,7 +764,7 @@ Namespace Tools
                                     Else
                                         s2 = .Dates(Cursor2)
                                     End If
-                                Case DataTypeEnum.stString
+                                Case DataTypeEnum.tString
                                     s1 = .Strings(Cursor1)
                                     s2 = .Strings(Cursor2)
                             End Select
@@ -780,30 +780,30 @@ Namespace Tools
                         Case SortAsDataTypes.asDate
                             Dim d1, d2 As Date
                             Select Case Columns(s).DataType
-                                Case DataTypeEnum.stDecimal
+                                Case DataTypeEnum.tDecimal
                                     ' Numbers are read as ticks. Values below 0 or above
                                     ' Date.MaxValue.Ticks make the Date constructor throw.
                                     d1 = New Date((.Decimals(Cursor1)))
                                     d2 = New Date((.Decimals(Cursor2)))
-                                Case DataTypeEnum.stDouble
+                                Case DataTypeEnum.tDouble
                                     d1 = New Date(.Doubles(Cursor1))
                                     d2 = New Date(.Doubles(Cursor2))
-                                Case DataTypeEnum.stInt64
+                                Case DataTypeEnum.tLong
                                     d1 = New Date(.Longs(Cursor1))
                                     d2 = New Date(.Longs(Cursor2))
-                                Case DataTypeEnum.stInt32
+                                Case DataTypeEnum.tInteger
                                     d1 = New Date(.Integers(Cursor1))
                                     d2 = New Date(.Integers(Cursor2))
-                                Case DataTypeEnum.stInt16
+                                Case DataTypeEnum.tShort
                                     d1 = New Date(.Shorts(Cursor1))
                                     d2 = New Date(.Shorts(Cursor2))
-                                Case DataTypeEnum.stByte
+                                Case DataTypeEnum.tByte
                                     d1 = New Date(.Bytes(Cursor1))
                                     d2 = New Date(.Bytes(Cursor2))
-                                Case DataTypeEnum.stDate
+                                Case DataTypeEnum.tDate
                                     d1 = .Dates(Cursor1)
                                     d2 = .Dates(Cursor2)
-                                Case DataTypeEnum.stString
+                                Case DataTypeEnum.tString
                                     Dim s1 As String = .Strings(Cursor1)
                                     Dim s2 As String = .Strings(Cursor2)
                                     ' CDate throws InvalidCastException for non-empty text that is
@@ -848,17 +848,17 @@ Namespace Tools
             For cn As Integer = 0 To ColumnCount - 1
                 For rn As Integer = 0 To BaseRowCount - 1
                     Select Case Columns(cn).DataType
-                        Case DataTypeEnum.stInt64
+                        Case DataTypeEnum.tLong
                             bw.Write(Columns(cn).Storage.Longs(rn))
-                        Case DataTypeEnum.stInt32
+                        Case DataTypeEnum.tInteger
                             bw.Write(Columns(cn).Storage.Integers(rn))
-                        Case DataTypeEnum.stInt16
+                        Case DataTypeEnum.tShort
                             bw.Write(Columns(cn).Storage.Shorts(rn))
-                        Case DataTypeEnum.stByte
+                        Case DataTypeEnum.tByte
                             bw.Write(Columns(cn).Storage.Bytes(rn))
-                        Case DataTypeEnum.stBoolean
+                        Case DataTypeEnum.tBoolean
                             bw.Write(Columns(cn).Storage.Booleans(rn))
-                        Case DataTypeEnum.stDecimal
+                        Case DataTypeEnum.tDecimal
                             ' Decimal.GetBits returns four Int32 values, so each decimal cell
                             ' takes 16 bytes.
                             Dim ar(3) As Int32
@@ -867,21 +867,21 @@ Namespace Tools
                             bw.Write(ar(1))
                             bw.Write(ar(2))
                             bw.Write(ar(3))
-                        Case DataTypeEnum.stDouble
+                        Case DataTypeEnum.tDouble
                             bw.Write(Columns(cn).Storage.Doubles(rn))
-                        Case DataTypeEnum.stDate
+                        Case DataTypeEnum.tDate
                             If IsDate(Columns(cn).Storage.Dates(rn)) Then
                                 bw.Write(Columns(cn).Storage.Dates(rn).Ticks)
                             Else
                                 bw.Write(CType(0, Long))
                             End If
-                        Case DataTypeEnum.stGUIDString, DataTypeEnum.stString
+                        Case DataTypeEnum.tUniqueID, DataTypeEnum.tString
                             If Columns(cn).Storage.Strings(rn) Is Nothing Then
                                 bw.Write("")
                             Else
                                 bw.Write(Columns(cn).Storage.Strings(rn))
                             End If
-                        Case DataTypeEnum.stByteArray
+                        Case DataTypeEnum.tByteArray
                             Try
                                 Dim ba As Byte() = Columns(cn).Storage.ByteArrays(rn)
                                 ' Nothing and empty arrays are both written as length 0. On
@@ -957,7 +957,7 @@ Namespace Tools
 
                     ' Columns are marked as IDs by a case-insensitive name suffix or by the GUID
                     ' type.
-                    If .Name.EndsWith("_id", StringComparison.InvariantCultureIgnoreCase) OrElse .Name.EndsWith("_boid", StringComparison.InvariantCultureIgnoreCase) OrElse .DataType = DataTypeEnum.stGUIDString Then
+                    If .Name.EndsWith("_id", StringComparison.InvariantCultureIgnoreCase) OrElse .Name.EndsWith("_boid", StringComparison.InvariantCultureIgnoreCase) OrElse .DataType = DataTypeEnum.tUniqueID Then
                         .IDColumn = True
                     End If
 
@@ -974,27 +974,27 @@ Namespace Tools
                     ' columns do have base data now,
                     ' read it according to the datatype specified
                     Select Case .DataType
-                        Case DataTypeEnum.stInt64
+                        Case DataTypeEnum.tLong
                             For nm = 0 To BaseRowCount - 1
                                 .Storage.Longs(nm) = br.ReadInt64
                             Next
-                        Case DataTypeEnum.stInt32
+                        Case DataTypeEnum.tInteger
                             For nm = 0 To BaseRowCount - 1
                                 .Storage.Integers(nm) = br.ReadInt32
                             Next
-                        Case DataTypeEnum.stInt16
+                        Case DataTypeEnum.tShort
                             For nm = 0 To BaseRowCount - 1
                                 .Storage.Shorts(nm) = br.ReadInt16
                             Next
-                        Case DataTypeEnum.stByte
+                        Case DataTypeEnum.tByte
                             For nm = 0 To BaseRowCount - 1
                                 .Storage.Bytes(nm) = br.ReadByte
                             Next
-                        Case DataTypeEnum.stBoolean
+                        Case DataTypeEnum.tBoolean
                             For nm = 0 To BaseRowCount - 1
                                 .Storage.Booleans(nm) = br.ReadBoolean
                             Next
-                        Case DataTypeEnum.stDecimal
+                        Case DataTypeEnum.tDecimal
                             Dim ar(0 To 3) As Int32
                             For nm = 0 To BaseRowCount - 1
                                 ar(0) = br.ReadInt32
@@ -1005,11 +1005,11 @@ Namespace Tools
                                 ' Int32 holds invalid flag bits.
                                 .Storage.Decimals(nm) = New Decimal(ar)
                             Next
-                        Case DataTypeEnum.stDouble
+                        Case DataTypeEnum.tDouble
                             For nm = 0 To BaseRowCount - 1
                                 .Storage.Doubles(nm) = br.ReadDouble
                             Next
-                        Case DataTypeEnum.stDate
+                        Case DataTypeEnum.tDate
                             Dim ticks As Long
                             For nm = 0 To BaseRowCount - 1
                                 ticks = br.ReadInt64
@@ -1021,11 +1021,11 @@ Namespace Tools
                                     .Storage.Dates(nm) = New Date(ticks)
                                 End If
                             Next
-                        Case DataTypeEnum.stGUIDString, DataTypeEnum.stString
+                        Case DataTypeEnum.tUniqueID, DataTypeEnum.tString
                             For nm = 0 To BaseRowCount - 1
                                 .Storage.Strings(nm) = br.ReadString
                             Next
-                        Case DataTypeEnum.stByteArray
+                        Case DataTypeEnum.tByteArray
                             Dim l As Integer
                             For nm = 0 To BaseRowCount - 1
                                 ' A length of 0 or below leaves the cell Nothing. A positive

@@ -209,12 +209,12 @@ Namespace Transactions
                         SetParam(param, kvp.Value)
                         dbcmd.Parameters.Add(param)
 
-                        ' Adds one marker per parameter, so three parameters give "{ call
-                        ' p(?,?,?)}" and an empty list gives "{ call p()}".
+                        ' Adds one marker per parameter, so three parameters give "{call
+                        ' p(?,?,?)}" and an empty list gives "{call p()}".
                         If input = "" Then input += "?" Else input += ",?"
                     Next
 
-                    dbcmd.CommandText = "{ call " & procedureName & "(" & input & ")}"
+                    dbcmd.CommandText = "{call " & procedureName & "(" & input & ")}"
                     m_rowcount = dbcmd.ExecuteNonQuery()
                 End Using
             Catch oex As System.Data.Odbc.OdbcException
@@ -330,9 +330,10 @@ Namespace Transactions
 
             If TypeOf v Is Guid Then
                 p.DbType = DbType.Guid
-                ' When the application's DatabaseType is "Cache", Guids are sent as their string
-                ' form instead of DbType.Guid.
-                If m_sgi.Application.DatabaseType = "Cache" Then
+                ' When the application's DatabaseType is "Cache" or "MySQL", Guids are sent as
+                ' their string form instead of DbType.Guid (a GUID parameter reaches MySQL and
+                ' MariaDB through ODBC without its value).
+                If m_sgi.Application.DatabaseType = "Cache" OrElse m_sgi.Application.DatabaseType = "MySQL" Then
                     p.Value = v.ToString
                     p.DbType = DbType.String
                 End If

@@ -51,6 +51,12 @@ Public Class StorageGroupInfo : Inherits OblaTec.BW2Global.StorageGroupInfo
         End Select
         Return sg
     End Function
+    ''' <summary>
+    ''' True when the application's database is SQL Server.
+    ''' </summary>
+    Friend Function IsSQLServer() As Boolean
+        Return m_app.DatabaseType = "SQLServer"
+    End Function
     Public Sub FailoverTo(ByVal conn As String, ByVal server As String)
         SyncLock Me
             ' The connect string holds the active entry first and the backup second, separated by

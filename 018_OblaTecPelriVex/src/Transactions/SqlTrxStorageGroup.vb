@@ -248,20 +248,20 @@ Public Class SqlTrxStorageGroup : Implements StorageGroup, IIsolationLevelSuppor
         End If
     End Sub
     Public Function WillExecute(ByVal rest As StorageRestriction) As Boolean Implements StorageGroup.WillExecute
-        ' True for None and WritePrimary; any other restriction is only carried out when secondary
+        ' True for Unrestricted and LeadingStorage; any other restriction is only carried out when secondary
         ' slots exist.
-        Return (rest = StorageRestriction.None OrElse rest = StorageRestriction.WritePrimary OrElse m_WriteConnections.GetLength(0) > 1)
+        Return (rest = StorageRestriction.Unrestricted OrElse rest = StorageRestriction.LeadingStorage OrElse m_WriteConnections.GetLength(0) > 1)
     End Function
 
     Public Sub Execute(ByVal Statement As String, ByVal rest As StorageRestriction) Implements StorageGroup.Execute
         AssureOpen()
-        ' None runs on every slot and WritePrimary on slot 0 only. Any other restriction runs on
+        ' Unrestricted runs on every slot and LeadingStorage on slot 0 only. Any other restriction runs on
         ' slots 1 and up, which does nothing with a single slot.
-        If (rest = StorageRestriction.None) Then
+        If (rest = StorageRestriction.Unrestricted) Then
             Execute(Statement)
             Return
         End If
-        If (rest = StorageRestriction.WritePrimary) Then
+        If (rest = StorageRestriction.LeadingStorage) Then
             Dim dbcmd As SqlCommand
             If m_inTrx Then
                 dbcmd = New SqlCommand(Statement, CType(m_WriteConnections(0), SqlConnection), CType(m_WriteTransactions(0), SqlTransaction))
@@ -306,11 +306,11 @@ Public Class SqlTrxStorageGroup : Implements StorageGroup, IIsolationLevelSuppor
             Dim dbcmd As SqlCommand
             Dim StartIdx As Integer = 0
             Dim StopIdx As Integer = 0
-            ' WritePrimary leaves both bounds at 0. WriteSecondary starts at slot 1 and returns at
+            ' LeadingStorage leaves both bounds at 0. NonLeadingStorage starts at slot 1 and returns at
             ' once when only slot 0 exists.
-            If rest <> StorageRestriction.WritePrimary Then
+            If rest <> StorageRestriction.LeadingStorage Then
                 StopIdx = m_WriteConnections.GetUpperBound(0)
-                If (rest = StorageRestriction.WriteSecondary) Then
+                If (rest = StorageRestriction.NonLeadingStorage) Then
                     If StopIdx = 0 Then Return
                     StartIdx = 1
                 End If

@@ -468,6 +468,15 @@ safety:
                         Compression = CompressionMethod.None
                     End If
 
+                Case CompressionMethod.GZip
+
+                    Using ms As New MemoryStream()
+                        Using gz As New GZipStream(ms, CompressionMode.Compress, True)
+                            gz.Write(b, 0, b.Length)
+                        End Using
+                        b = ms.ToArray()
+                    End Using
+
                 Case Else
                     Throw New ArgumentException("invalid value for parameter 'Compression'")
             End Select
@@ -490,6 +499,14 @@ safety:
                             sc = SymmetricAlgorithm.Create("RC2")
                             ReDim Preserve byBV(15)
                             ReDim Preserve reallyshort(15)
+                        Case EncryptionMethod.AES128
+                            sc = Aes.Create()
+                            ReDim Preserve byBV(15)
+                            ReDim Preserve reallyshort(15)
+                        Case EncryptionMethod.Aes
+                            sc = Aes.Create()
+                            ReDim Preserve byBV(31)
+                            ReDim Preserve reallyshort(15)
                         Case Else
                             sc = SymmetricAlgorithm.Create("RC2")
                             ReDim Preserve byBV(15)
@@ -510,6 +527,11 @@ safety:
             Case MessageAuthenticationMethod.SHA1
                 Array.Copy(Key, MacSuffix, 64)
                 Dim sha As New HMACSHA1(MacSuffix)
+                CheckSum = sha.ComputeHash(b)
+                ReDim Preserve CheckSum(CheckSum.Length + 2)
+            Case MessageAuthenticationMethod.HmacSha256
+                Array.Copy(Key, MacSuffix, 64)
+                Dim sha As New HMACSHA256(MacSuffix)
                 CheckSum = sha.ComputeHash(b)
                 ReDim Preserve CheckSum(CheckSum.Length + 2)
             Case Else
@@ -649,6 +671,14 @@ safety:
                     If b(size - 23 + idx) <> CheckSum(idx) Then Throw New Exception("Invalid Hashcode")
                 Next
                 ReDim Preserve b(size - 24)
+            Case MessageAuthenticationMethod.HmacSha256
+                Array.Copy(Key, MacSuffix, 64)
+                Dim sha As New HMACSHA256(MacSuffix)
+                CheckSum = sha.ComputeHash(b, 0, size - 35)
+                For idx As Integer = 0 To 31
+                    If b(size - 35 + idx) <> CheckSum(idx) Then Throw New Exception("Invalid Hashcode")
+                Next
+                ReDim Preserve b(size - 36)
         End Select
 
         '----- Decryption
@@ -665,6 +695,14 @@ safety:
                         Case EncryptionMethod.RC2_128Bit
                             sc = SymmetricAlgorithm.Create("RC2")
                             ReDim Preserve bv(15)
+                            ReDim Preserve shortbv(15)
+                        Case EncryptionMethod.AES128
+                            sc = Aes.Create()
+                            ReDim Preserve bv(15)
+                            ReDim Preserve shortbv(15)
+                        Case EncryptionMethod.Aes
+                            sc = Aes.Create()
+                            ReDim Preserve bv(31)
                             ReDim Preserve shortbv(15)
                         Case Else
                             Throw New Exception("unknown Decryption")
@@ -687,6 +725,11 @@ safety:
                     DeCompress(DeCprsData, Dlen, b, b.Length - 4)
                     ReDim Preserve DeCprsData(Dlen - 1)
                     b = DeCprsData
+                Case CompressionMethod.GZip
+                    Using ms As New MemoryStream(b, False), gz As New GZipStream(ms, CompressionMode.Decompress), result As New MemoryStream()
+                        gz.CopyTo(result)
+                        b = result.ToArray()
+                    End Using
             End Select
         Catch ex As Exception
             Throw New BW2Exception("error in decompressing data")
