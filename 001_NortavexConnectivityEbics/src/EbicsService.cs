@@ -52,7 +52,7 @@ namespace Nortavex.Connectivity.Ebics
         {
             // A missing mapping, or one configured as null, is reported as UnsupportedOrderType
             // before anything is sent.
-            var orderTypeMapping = connectorConfiguration.OrderTypeMappings[orderType] ?? throw new EbicsException(false, "UnsupportedOrderType", "UnsupportedOrderType");
+            var orderTypeMapping = (connectorConfiguration.OrderTypeMappings.TryGetValue(orderType, out var mapping) ? mapping : null) ?? throw new EbicsException(false, "UnsupportedOrderType", "UnsupportedOrderType");
 
             var ebicsOrder = new EbicsOrder
             {
@@ -102,7 +102,7 @@ namespace Nortavex.Connectivity.Ebics
 
         public byte[] DownloadOrderStatus(string orderId, EbicsOrderStatusType orderType)
         {
-            var orderTypeMapping = connectorConfiguration.OrderStatusTypeMappings[orderType] ?? throw new EbicsException(false, "UnsupportedOrderType", "UnsupportedOrderType");
+            var orderTypeMapping = (connectorConfiguration.OrderStatusTypeMappings.TryGetValue(orderType, out var mapping) ? mapping : null) ?? throw new EbicsException(false, "UnsupportedOrderType", "UnsupportedOrderType");
 
             var ebicsOrder = new EbicsOrder
             {
@@ -131,7 +131,7 @@ namespace Nortavex.Connectivity.Ebics
         public DownloadFinancialStatementResponse DownloadFinancialStatement(EbicsAccountStatementType orderType,
             DateTime fromDate, DateTime toDate)
         {
-            var orderTypeMapping = connectorConfiguration.AccountStatementTypeMappings[orderType] ?? throw new EbicsException(false, "UnsupportedOrderType", "UnsupportedOrderType");
+            var orderTypeMapping = (connectorConfiguration.AccountStatementTypeMappings.TryGetValue(orderType, out var mapping) ? mapping : null) ?? throw new EbicsException(false, "UnsupportedOrderType", "UnsupportedOrderType");
 
             var ebicsOrder = new EbicsOrder
             {
@@ -246,7 +246,7 @@ namespace Nortavex.Connectivity.Ebics
             };
             using (var memory = new MemoryStream())
             {
-                ebicsContact.Save(memory, connectorConfiguration.EbicsVersion);
+                ebicsContact.Save(memory, (EbicsVersion)connectorConfiguration.EbicsVersion);
                 result.XmlConfiguration = Encoding.UTF8.GetString(memory.ToArray());
             }
 
@@ -307,7 +307,7 @@ namespace Nortavex.Connectivity.Ebics
             var result = new ConfigurationChangeResponse();
             using (var memory = new MemoryStream())
             {
-                ebicsContact.Save(memory, connectorConfiguration.EbicsVersion);
+                ebicsContact.Save(memory, (EbicsVersion)connectorConfiguration.EbicsVersion);
                 result.XmlConfiguration = Encoding.UTF8.GetString(memory.ToArray());
             }
 
@@ -557,12 +557,12 @@ namespace Nortavex.Connectivity.Ebics
 
         private static EbicsContact GetContact(IEbicsConnectorConfiguration connector)
         {
-            var contact = new EbicsContact(connector.EbicsVersion);
+            var contact = new EbicsContact((EbicsVersion)connector.EbicsVersion);
             // The stored XML is decoded as UTF-8, matching the encoding used when the contact is
             // saved elsewhere in this class.
             using (var memory = new MemoryStream(Encoding.UTF8.GetBytes(connector.XmlConfiguration)))
             {
-                contact.Load(memory, connector.EbicsVersion);
+                contact.Load(memory, (EbicsVersion)connector.EbicsVersion);
             }
 
             return contact;
@@ -584,7 +584,7 @@ namespace Nortavex.Connectivity.Ebics
             using (var memory = new MemoryStream())
             {
                 // Saved using the configured version, not the H005 just set on the contact.
-                ebicsContact.Save(memory, connectorConfiguration.EbicsVersion);
+                ebicsContact.Save(memory, (EbicsVersion)connectorConfiguration.EbicsVersion);
                 response.XmlConfiguration = Encoding.UTF8.GetString(memory.ToArray());
             }
 
