@@ -6,7 +6,6 @@ using Nortavex.Connectivity.eBilling.PostFinance.PolicyAssertions;
 using Nortavex.Connectivity.eBilling.PostFinance.WebService;
 using Microsoft.Web.Services3.Design;
 using System.Security;
-using Nortavex.Connectivity.eBilling.Locale;
 using System.ComponentModel;
 using System.Diagnostics;
 using System.Web.Services.Protocols;

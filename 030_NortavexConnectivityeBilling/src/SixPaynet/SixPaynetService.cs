@@ -250,8 +250,8 @@ namespace Nortavex.Connectivity.eBilling.SixPaynet
 
         /// <summary>
         /// The callers pass either a local IC-Ref or a network ShipmentID. When the identifier
-        /// appears in the map returned by the refresh, the mapped ShipmentID is used for the lookup
-        /// instead.
+        /// appears in the map returned by the refresh, the mapped IC-Ref, under which the invoice is
+        /// stored, is used for the lookup instead.
         /// </summary>
         protected override InvoiceStatus GetInvoiceStatus(string identifier)
         {
@@ -391,10 +391,8 @@ namespace Nortavex.Connectivity.eBilling.SixPaynet
 
                 if (detailsID != null)
                 {
-                    // The map goes from the local IC-Ref to the network ShipmentID. Add throws on
-                    // a duplicate key, so two shipments in one list that carry the same IC-Ref
-                    // abort the whole pass.
-                    resultIDs.Add(detailsID, detailsReqID);
+                    // The map goes from the network ShipmentID to the local IC-Ref.
+                    resultIDs.Add(detailsReqID, detailsID);
                 }
             }
 
@@ -580,11 +578,8 @@ namespace Nortavex.Connectivity.eBilling.SixPaynet
 
                     ShipmentListMsg listMsg = GetShipmentListMsg();
 
-                    dwsService.getShipmentListAsync(listMsg);
-                    // The handler is subscribed after the request starts. If the completion were
-                    // raised before this line ran, the update handler would miss it and the lock
-                    // would never be released.
                     dwsService.getShipmentListCompleted += OnGetShipmentListUpdateCompleted;
+                    dwsService.getShipmentListAsync(listMsg);
                 }
                 catch (Exception ex)
                 {
@@ -628,7 +623,7 @@ namespace Nortavex.Connectivity.eBilling.SixPaynet
 
                     ShipmentListMsg listMsg = GetShipmentListMsg();
 
-                    // Unlike UpdateAllInvoicesAsync, this subscribes before starting the request,
+                    // Like UpdateAllInvoicesAsync, this subscribes before starting the request,
                     // and it passes the invoice IDs as UserState so the handler can build the
                     // status dictionary from them.
                     dwsService.getShipmentListCompleted += OnGetShipmentListCompleted;
