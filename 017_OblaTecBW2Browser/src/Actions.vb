@@ -210,7 +210,7 @@ Public Class Actions
                             Next
                         Finally
                             ' The rest of the batch is closed even when an action throws.
-                            portal.CloseItems(PartialBIs, Nothing)
+                            portal.CloseItems(PartialBIs, pi:=Nothing)
                         End Try
                     Next
 

@@ -14,7 +14,7 @@ Imports Nortavex
 Imports Nortavex.Diagnostics.Extensions
 
 
-Public Class Application
+Partial Public Class Application
 
 #Region " Constructor "
 
@@ -56,8 +56,8 @@ Public Class Application
         End Try
     End Sub
 
-    Friend m_CurrentStyle As Style
-    Friend m_Controls As Controls
+    Friend m_CurrentStyle As Forms.Style
+    Friend m_Controls As Forms.Controls
     Friend m_States As States
 
     Friend m_FileManager As FileManager
@@ -93,8 +93,8 @@ Public Class Application
             m_Portals = New Portals(Me)
             m_BrowserConnections = New BrowserConnections()
             m_BusinessItems = New BusinessItems(Me)
-            m_CurrentStyle = New Style(Me)
-            m_Controls = New Controls(Me)
+            m_CurrentStyle = New Forms.Style(Me)
+            m_Controls = New Forms.Controls(Me)
             m_States = New States
             m_FileManager = New FileManager(Me)
             ' The credentials file is per Windows user. For example, StartupPath "C:\App" and user
@@ -329,7 +329,7 @@ Public Class Application
         End Get
     End Property
 
-    Public ReadOnly Property CurrentStyle As Style
+    Public ReadOnly Property CurrentStyle As Forms.Style
         <DebuggerStepThrough()>
         Get
             Return m_CurrentStyle
@@ -485,7 +485,7 @@ Public Class Application
         End Set
     End Property
 
-    Public ReadOnly Property Controls As Controls
+    Public ReadOnly Property Controls As Forms.Controls
         <DebuggerStepThrough()>
         Get
             Return m_Controls

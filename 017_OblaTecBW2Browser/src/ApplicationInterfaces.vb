@@ -50,6 +50,7 @@ Public Interface IAsyncGetTableConsumer
     ''' Nested delegate type, referenced as IAsyncGetTableConsumer.DisposedEventHandler.
     ''' </summary>
     Delegate Sub DisposedEventHandler(ByVal sender As Object, ByVal e As EventArgs)
+    Event Disposed As DisposedEventHandler
 End Interface
 
 Public Interface IBackgroundProcess
@@ -96,6 +97,11 @@ Public Interface IControlDataProvider
     ReadOnly Property IsClosed As Boolean
     ReadOnly Property IsNew As Boolean
     ReadOnly Property CurrentStyle As Forms.Style
+    ReadOnly Property Portal As Portal
+    Property ActionCallerInfo As BusinessObjects.ActionCallerInfo
+    ReadOnly Property [ReadOnly] As Boolean
+    ReadOnly Property PictureKey As String
+    ReadOnly Property Enabled As Boolean
     Sub ShowForm(ByVal restHidden As Boolean)
     Sub Hide()
     Sub OnHide()

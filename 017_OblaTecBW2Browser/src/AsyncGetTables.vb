@@ -9,11 +9,11 @@ Public Class AsyncGetTableConsumer
     Public Event AsyncDataRequestFailed(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal AsyncGetTableConsumer As AsyncGetTableConsumer, ByVal customObject As Object, ByVal ex As Exception, ByRef retry As Boolean)
     Public Event Disposed(ByVal sender As Object, ByVal e As EventArgs) Implements IAsyncGetTableConsumer.Disposed
 
-    Public Sub DataAvailable(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal t As Table)
+    Public Sub DataAvailable(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal t As Table) Implements IAsyncGetTableConsumer.DataAvailable
         RaiseEvent AsyncDataAvailable(AsyncGetTableProvider, Me, customObject, t)
     End Sub
 
-    Public Sub DataRequestFailed(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal ex As Exception, ByRef retry As Boolean)
+    Public Sub DataRequestFailed(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal ex As Exception, ByRef retry As Boolean) Implements IAsyncGetTableConsumer.DataRequestFailed
         ' retry is ByRef, so a value set by a handler flows back to the caller.
         RaiseEvent AsyncDataRequestFailed(AsyncGetTableProvider, Me, customObject, ex, retry)
     End Sub
@@ -49,7 +49,7 @@ Public Class AsyncGetMultipleTablesConsumer
     Public Event AsyncDataRequestFailed(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal AsyncGetTablesConsumer As AsyncGetMultipleTablesConsumer, ByVal ex As Exception, ByRef retry As Boolean)
     Public Event Disposed(ByVal sender As Object, ByVal e As EventArgs) Implements IAsyncGetTableConsumer.Disposed
 
-    Public Sub DataAvailable(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal t As Table)
+    Public Sub DataAvailable(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal t As Table) Implements IAsyncGetTableConsumer.DataAvailable
         ' customObject must carry the table name, since it is used as the key.
         Dim key As String = Convert.ToString(customObject)
         If tables.ContainsKey(key) Then
@@ -74,7 +74,7 @@ Public Class AsyncGetMultipleTablesConsumer
     ''' <summary>
     ''' customObject is not passed on, because this event has no parameter for it.
     ''' </summary>
-    Public Sub DataRequestFailed(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal ex As Exception, ByRef retry As Boolean)
+    Public Sub DataRequestFailed(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal ex As Exception, ByRef retry As Boolean) Implements IAsyncGetTableConsumer.DataRequestFailed
         RaiseEvent AsyncDataRequestFailed(AsyncGetTableProvider, Me, ex, retry)
     End Sub
 

@@ -817,7 +817,7 @@ Partial Public Class Cache
         data = datas.ToArray()
         If CacheVersion = 3 Then
             Dim cpt As New BW2Global.Security.CryptoProvider
-            data = cpt.Encrypt(data, Cache.cryptokey, BW2Global.Security.EncryptionMethod.Rijndael, BW2Global.Security.CompressionMethod.None, BW2Global.Security.MessageAuthenticationMethod.HMACSHA1)
+            data = cpt.Encrypt(data, Cache.cryptokey, BW2Global.Security.EncryptionMethod.Aes, BW2Global.Security.CompressionMethod.None, BW2Global.Security.MessageAuthenticationMethod.HmacSha256)
         ElseIf CacheVersion = 4 OrElse CacheVersion >= 7 Then
             data = FastEncrypt(data)
         End If
@@ -866,7 +866,7 @@ Partial Public Class Cache
         Get
             Dim s As String
             For i As Int32 = 0 To Me.m_Portal.User.LanguagesCount - 1
-                s = s & Format(Me.m_Portal.User.Item(i), "00")
+                s = s & Format(Me.m_Portal.User.Languages(i), "00")
             Next
             Return Me.m_Portal.UserPath & "Cache\" & s & ".cache"
         End Get

@@ -270,8 +270,8 @@ Public NotInheritable Class ClientLicenseChecker
 
         ' Saving needs an Active or GracePeriod licence and a database quota state other than
         ' Expired. API users bypass every check.
-        Return (licInfo.State = LicenseState.Active OrElse licInfo.State = LicenseState.GracePeriod) AndAlso (DatabaseQuotaState = DatabaseQuotaLicenseState.GrantingExtraSpace _
-                                                                                                             OrElse DatabaseQuotaState = DatabaseQuotaLicenseState.WithinGracePeriod OrElse DatabaseQuotaState = DatabaseQuotaLicenseState.Normal)
+        Return (licInfo.State = LicenseState.Valid OrElse licInfo.State = LicenseState.InGracePeriod) AndAlso (DatabaseQuotaState = DatabaseQuotaLicenseState.InGracePeriod _
+                                                                                                             OrElse DatabaseQuotaState = DatabaseQuotaLicenseState.InGracePeriod OrElse DatabaseQuotaState = DatabaseQuotaLicenseState.Valid)
     End Function
 
     '''<summary>Makes sure there is an active lease for the given object</summary>
@@ -292,7 +292,7 @@ Public NotInheritable Class ClientLicenseChecker
                 Dim lease As CallLease
                 If Not callLeases.ContainsKey(moduleId) Then
                     Dim leaseStatus = SendLeaseServerRequest(moduleId)
-                    If leaseStatus = LicenseLeaseStatus.Leased OrElse leaseStatus = LicenseLeaseStatus.Warning Then
+                    If leaseStatus = LicenseLeaseStatus.Granted OrElse leaseStatus = LicenseLeaseStatus.Denied Then
                         lease = New CallLease(moduleId)
                         ' An autorelease lease starts unreferenced with its release time stamped
                         ' now, so the timer drops it after the release delay unless a normal lease
@@ -395,7 +395,7 @@ Public NotInheritable Class ClientLicenseChecker
                 ' Statuses line up with moduleIds by index. NotFound also drops the local lease
                 ' because the server holds nothing to release. Other statuses keep the lease so
                 ' the next tick retries it.
-                If releaseStatuses(i) = LicenseLeaseStatus.Released OrElse releaseStatuses(i) = LicenseLeaseStatus.NotFound Then
+                If releaseStatuses(i) = LicenseLeaseStatus.Released OrElse releaseStatuses(i) = LicenseLeaseStatus.Unknown Then
                     callLeases.Remove(moduleIds(i))
                 Else
                     err &= [Enum].GetName(GetType(LicenseLeaseStatus), releaseStatuses(i)) & " " & moduleIds(i) & ";"
@@ -498,10 +498,10 @@ Public NotInheritable Class ClientLicenseChecker
 
     Private Function SendReleaseServerRequest(ByVal moduleIds As Integer()) As LicenseLeaseStatus()
         Dim client As New Messages.LicenseReleaseMessage(Portal.CurrentInstance, moduleIds)
-        Dim res(moduleIds.Length) As LicenseLeaseStatus
+        Dim res(moduleIds.Length - 1) As LicenseLeaseStatus
         Try
             client.Request()
-            For i As Integer = 0 To moduleIds.Length
+            For i As Integer = 0 To Math.Min(moduleIds.Length, client.leaseStatuses.Length) - 1
                 res(i) = CType(client.leaseStatuses(i), LicenseLeaseStatus)
             Next
         Catch e As BW2Global.PelriVexException
@@ -561,14 +561,14 @@ Public NotInheritable Class ClientLicenseChecker
                 Throw
             End Try
             If licInfo.DatabaseQuota > m_dbSize Then
-                m_dbQuotaState = DatabaseQuotaLicenseState.Normal
+                m_dbQuotaState = DatabaseQuotaLicenseState.Valid
             ElseIf licInfo.DatabaseQuota + licInfo.DatabaseGraceQuota > m_dbSize Then
-                m_dbQuotaState = DatabaseQuotaLicenseState.WithinGracePeriod
+                m_dbQuotaState = DatabaseQuotaLicenseState.InGracePeriod
             Else
-                m_dbQuotaState = DatabaseQuotaLicenseState.Expired
+                m_dbQuotaState = DatabaseQuotaLicenseState.Invalid
             End If
         Else
-            m_dbQuotaState = DatabaseQuotaLicenseState.GrantingExtraSpace
+            m_dbQuotaState = DatabaseQuotaLicenseState.InGracePeriod
         End If
     End Sub
 
@@ -589,7 +589,7 @@ Public NotInheritable Class ClientLicenseChecker
     Public Function IsLoginToPortalAvailable() As Boolean
         ' Login is refused only once the licence is Expired and the lock date has passed. Active
         ' and grace-period licences always allow it.
-        If licInfo.State = LicenseState.Expired AndAlso TimeForLicenseRenewalIsExpired() Then
+        If licInfo.State = LicenseState.InvalidPeriod AndAlso TimeForLicenseRenewalIsExpired() Then
             Return False
         End If
         Return True
@@ -598,7 +598,7 @@ Public NotInheritable Class ClientLicenseChecker
     Public Function GetLicenseWarning() As String
         Dim msg As String = Nothing
         Select Case licInfo.State
-            Case BW2Global.LicenseState.Active
+            Case BW2Global.LicenseState.Valid
                 ' The licence runs until midnight after ValidTo. Days left are truncated to whole
                 ' days: 5.5 days remaining shows 5. The warning appears from 20 days left.
                 Dim currentDateTime As DateTime = licInfo.ValidTo.Date.AddDays(1)
@@ -608,12 +608,12 @@ Public NotInheritable Class ClientLicenseChecker
                     msg = translationService.Value.GetTranslationByKey("LicenseWillExpireInDays")
                     msg = String.Format(msg, timeLeft, currentDateTime.ToString("d"))
                 End If
-            Case BW2Global.LicenseState.GracePeriod
+            Case BW2Global.LicenseState.InGracePeriod
                 Dim currentDateTime As DateTime = licInfo.ValidTo.Date.AddDays(1).Date.AddDays(licInfo.GracePeriodDays)
                 Dim timeLeft As Integer = New TimeSpan(currentDateTime.Ticks - ServerTime.Ticks).Days
                 msg = translationService.Value.GetTranslationByKey("LicenseExpiredWaitingPeriod")
                 msg = String.Format(msg, timeLeft)
-            Case BW2Global.LicenseState.Expired
+            Case BW2Global.LicenseState.InvalidPeriod
                 If TimeForLicenseRenewalIsExpired() Then
                     msg = translationService.Value.GetTranslationByKey("TimeForLicenseRenewalIsExpiredExceptionMessage")
                 Else
@@ -643,20 +643,20 @@ Public NotInheritable Class ClientLicenseChecker
     Public Function GetLicenseDbQuotaWarning(ByVal bi As BusinessItem) As String
         Dim msg As String = Nothing
         Select Case DatabaseQuotaState
-            Case DatabaseQuotaLicenseState.Normal
+            Case DatabaseQuotaLicenseState.Valid
                 ' Normal state warns above 95% usage: with quota 1000, a size of 960 warns.
                 ' GrantingExtraSpace returns Nothing.
                 If licInfo.DatabaseQuota > 0 AndAlso m_dbSize / licInfo.DatabaseQuota > 0.95 Then
                     msg = bi.GetCaptionByKey("LicenseDbQuotaWillExpireInMbs")
                     msg = String.Format(msg, licInfo.DatabaseQuota, m_dbSize)
                 End If
-            Case DatabaseQuotaLicenseState.WithinGracePeriod
+            Case DatabaseQuotaLicenseState.InGracePeriod
                 msg = bi.GetCaptionByKey("LicenseDbQuotaExpiredWaitingPeriod")
                 msg = String.Format(msg, licInfo.DatabaseQuota, licInfo.DatabaseQuota + licInfo.DatabaseGraceQuota, m_dbSize)
-            Case DatabaseQuotaLicenseState.Expired
+            Case DatabaseQuotaLicenseState.Invalid
                 msg = bi.GetCaptionByKey("LicenseDbQuotaExpired")
                 msg = String.Format(msg, licInfo.DatabaseQuota, m_dbSize)
-            Case DatabaseQuotaLicenseState.GrantingExtraSpace
+            Case DatabaseQuotaLicenseState.InGracePeriod
             Case Else
                 msg = bi.GetCaptionByKey("InvalidLicense")
         End Select

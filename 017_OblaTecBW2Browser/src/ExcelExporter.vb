@@ -92,7 +92,7 @@ Public Class ExcelExporter
                     ColumnHeading.Add(col.Caption) 'For both group columns and columns.
                     FieldNamesList.Add(col.FieldName)
                     'We define the size of the column as usual (the size of group columns is most of the time = 1
-                    If col.m_DataType = DataTypeEnum.YesNo OrElse Not col.Translation = "" Then
+                    If col.m_DataType = DataTypeEnum.tBoolean OrElse Not col.Translation = "" Then
                         ' YesNo columns and columns with a translation get 2, all others 1.
                         ColumnSize.Add(2)
                     Else
@@ -199,7 +199,7 @@ Public Class ExcelExporter
                             Values(Level) = portal.Translation.GetFieldCurrentCaption("(none)", Nothing)
                         Else
                             If rowGCHeaders.Item(Level).m_PictureBehaviour = TreeGrid.PictureBehaviour.TrueFalse Then
-                                If IsValueTrue(DataTypeEnum.YesNo, RowNodes(Node).SortKey) Then
+                                If IsValueTrue(DataTypeEnum.tBoolean, RowNodes(Node).SortKey) Then
                                     Values(Level) = ReplaceText("1")
                                 Else
                                     Values(Level) = ReplaceText("0")
@@ -307,7 +307,7 @@ Public Class ExcelExporter
     Private rowGCHeaders As TGHeaders
     Private rowNodes As TGNodes
     Private table As Table
-    Public Property ExportOnlySelectedRows As Boolean
+    Public Property ExportOnlySelectedRows As Boolean Implements IExcelExporter.ExportOnlySelectedRows
 
     Friend Sub New(ByVal portal As Portal, ByVal ColumnHeaders As TGHeaders, ByVal RowGCHeaders As TGHeaders, ByVal RowNodes As TGNodes, treeGrid As TreeGrid)
         Me.portal = portal

@@ -294,7 +294,7 @@ Public Class FileServer
             If offset + b.Length >= length Then
                 toDBS.AddCommandTimeout(PutDbFileActionTimeout)
                 toDBS.Timeout = toDBS.Timeout + PutDbFileActionTimeout
-                toDBS.AddIf(DBCondition.True, "SELECT DocumentData_Document_Guid FROM terpDocumentsData WHERE DocumentData_Document_Guid='" & documentGUID & "'")
+                toDBS.AddIf(DBCondition.NonEmpty, "SELECT DocumentData_Document_Guid FROM terpDocumentsData WHERE DocumentData_Document_Guid='" & documentGUID & "'")
                 toDBS.AddSQL("UPDATE terpDocumentsData SET DocumentData_Data=DocumentDataUpload_Data, DocumentData_Date=getdate() FROM terpDocumentsData INNER JOIN terpDocumentsDataUpload ON DocumentData_Document_Guid=DocumentDataUpload_Document_Guid WHERE DocumentData_Document_Guid='" & documentGUID & "'")
                 toDBS.AddElse()
                 If IsContentIndexingSuppressed(type, IsAttachment) Then
@@ -322,7 +322,7 @@ Public Class FileServer
                     dbs.AddCommandTimeout(PutDbFileActionTimeout)
                     dbs.Timeout = dbs.Timeout + PutDbFileActionTimeout
                     If offset + b.Length >= length Then
-                        dbs.AddIf(DBCondition.True, "SELECT DocumentData_Document_Guid FROM terpDocumentsData WHERE DocumentData_Document_Guid='" & documentGUID & "'")
+                        dbs.AddIf(DBCondition.NonEmpty, "SELECT DocumentData_Document_Guid FROM terpDocumentsData WHERE DocumentData_Document_Guid='" & documentGUID & "'")
                         dbs.AddSQL("UPDATE terpDocumentsData SET DocumentData_Data=DocumentDataUpload_Data, DocumentData_Date=getdate() FROM terpDocumentsData INNER JOIN terpDocumentsDataUpload ON DocumentData_Document_Guid=DocumentDataUpload_Document_Guid WHERE DocumentData_Document_Guid='" & documentGUID & "'")
                         dbs.AddElse()
                         If IsContentIndexingSuppressed(type, IsAttachment) Then
@@ -396,7 +396,7 @@ Public Class FileServer
     Private Sub AddCopyDBFileToDbScript(fromDocumentGuid As String, toDocumentGuid As String, IsAttachment As Boolean, dbs As Database.DBScript)
         dbs.AddCommandTimeout(PutDbFileActionTimeout)
         dbs.Timeout = dbs.Timeout + PutDbFileActionTimeout
-        dbs.AddIf(DBCondition.True, "SELECT DocumentData_Document_Guid FROM terpDocumentsData WHERE DocumentData_Document_Guid=" & CDBStr(toDocumentGuid))
+        dbs.AddIf(DBCondition.NonEmpty, "SELECT DocumentData_Document_Guid FROM terpDocumentsData WHERE DocumentData_Document_Guid=" & CDBStr(toDocumentGuid))
         If IsContentIndexingSuppressed(IsAttachment) Then
             dbs.AddSQL("UPDATE terpDocumentsData SET DocumentData_Data=dd1.DocumentData_Data, DocumentData_FilterType=NULL, DocumentData_Date=getdate() " &
                        "FROM terpDocumentsData " &
@@ -457,7 +457,7 @@ Public Class FileServer
             dbs.AddSelect("docguid", "SELECT Document_Guid FROM terpDocuments WHERE Document_ID=" & documentGuid)
             documentGuid = "[{ResultSet.docguid.Document_Guid}]"
         End If
-        dbs.AddIf(DBCondition.True, "SELECT DocumentData_Document_Guid FROM terpDocumentsData WHERE DocumentData_Document_Guid=" & CDBStr(versionGuid))
+        dbs.AddIf(DBCondition.NonEmpty, "SELECT DocumentData_Document_Guid FROM terpDocumentsData WHERE DocumentData_Document_Guid=" & CDBStr(versionGuid))
         dbs.AddSQL("UPDATE terpDocumentsVersionsData SET DocumentVersionData_Data=DocumentData_Data, DocumentVersionData_Document_Guid=DocumentData_Document_Guid, DocumentVersionData_Date=getdate() " &
                    "FROM terpDocumentsData " &
                    "WHERE DocumentData_Document_Guid=" & CDBStr(documentGuid) & " AND DocumentVersionData_DocumentVersion_Guid=" & CDBStr(versionGuid))

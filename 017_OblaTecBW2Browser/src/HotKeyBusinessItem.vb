@@ -16,15 +16,15 @@ Public Class HotKeyBusinessItem
 	Private Sub UpdateBusinessObject()
 		m_table = New Tools.Table()
 
-		m_table.Columns.Add("Action_PictureName", BW2Global.DataTypeEnum.String)
-		m_table.Columns.Add("Action_CurrentCaption", BW2Global.DataTypeEnum.String)
-		m_table.Columns.Add("Action_Shortcut", BW2Global.DataTypeEnum.String)
-		m_table.Columns.Add("Action_Key", BW2Global.DataTypeEnum.String)
-		m_table.Columns.Add("Action_Enabled", BW2Global.DataTypeEnum.Bool)
-		m_table.Columns.Add("Action_ID", BW2Global.DataTypeEnum.Number)
-		m_table.Columns.Add("Action_Order", BW2Global.DataTypeEnum.Number)
-		m_table.Columns.Add("Action_Parent_ID", BW2Global.DataTypeEnum.Number)
-		m_table.Columns.Add("Action_HotKey_ID", BW2Global.DataTypeEnum.Number)
+		m_table.Columns.Add("Action_PictureName", BW2Global.DataTypeEnum.tString)
+		m_table.Columns.Add("Action_CurrentCaption", BW2Global.DataTypeEnum.tString)
+		m_table.Columns.Add("Action_Shortcut", BW2Global.DataTypeEnum.tString)
+		m_table.Columns.Add("Action_Key", BW2Global.DataTypeEnum.tString)
+		m_table.Columns.Add("Action_Enabled", BW2Global.DataTypeEnum.tBoolean)
+		m_table.Columns.Add("Action_ID", BW2Global.DataTypeEnum.tDecimal)
+		m_table.Columns.Add("Action_Order", BW2Global.DataTypeEnum.tDecimal)
+		m_table.Columns.Add("Action_Parent_ID", BW2Global.DataTypeEnum.tDecimal)
+		m_table.Columns.Add("Action_HotKey_ID", BW2Global.DataTypeEnum.tDecimal)
 
 
 		Dim BOGUID As String = Properties.Item("HotKey_BusinessObject_Guid").Value
@@ -126,7 +126,7 @@ Public Class HotKeyBusinessItem
 				' A hidden form only rebuilds the table. The grid picks it up on its next
 				' refresh.
 				If Visible Then
-					CType(Host.Item("TGActions"), OblaTec.BW2Browser.Controls.TreeGrid).RefreshData()
+					CType(Host.Control("TGActions"), OblaTec.BW2Browser.Controls.TreeGrid).RefreshData()
 				End If
 		End Select
 	End Sub
@@ -177,7 +177,7 @@ Public Class HotKeyBusinessItem
 				' Key presses from other controls are applied to the selected action row, but
 				' only while the grid has focus.
 				If e.Name = "CheckHotKey" Then
-					With CType(Host.Item("TGActions"), OblaTec.BW2Browser.Controls.TreeGrid)
+					With CType(Host.Control("TGActions"), OblaTec.BW2Browser.Controls.TreeGrid)
 						If .InnerTable.CurrentRowIndex >= 0 AndAlso .HasFocus Then
 							If CType(.InnerTable.GetValue("Action_Enabled"), Boolean) Then
 								.InnerTable.SetValue(.InnerTable.CurrentRowIndex, "Action_Shortcut", e.StringArgument("Shortcut"))
@@ -196,7 +196,7 @@ Public Class HotKeyBusinessItem
 									' the record instead of adding another.
 									.InnerTable.SetValue(.InnerTable.CurrentRowIndex, "Action_HotKey_ID", hotKeyItem.ID)
 								Else
-									hotKeyItem = OpenItem(CType(.InnerTable.GetValue("Action_HotKey_ID"), Long), BusinessObjects.BusinessItem.OpenStyle.Normal, Nothing)
+									hotKeyItem = OpenItem(CType(.InnerTable.GetValue("Action_HotKey_ID"), Long), BusinessObjects.BusinessItem.OpenStyle.Normal, boi:=Nothing)
 									hotKeyItem.Properties.Item("HotKey_Shortcut").Value = e.StringArgument("Shortcut")
 									hotKeyItem.Properties.Item("HotKey_ActionKey").Value = .InnerTable.GetValue("Action_Key")
 									hotKeyItem.Properties.Item("HotKey_BusinessObject_Guid").Value = Properties.Item("HotKey_BusinessObject_Guid").Value
@@ -209,9 +209,9 @@ Public Class HotKeyBusinessItem
 							' Marked handled whenever the grid has focus and a row is
 							' selected, even if the row is disabled.
 							e.Handled = True
-						ElseIf Host.Item("Input_Shortcut").HasFocus Then
+						ElseIf Host.Control("Input_Shortcut").HasFocus Then
 							Dim shortcut As String = e.StringArgument("Shortcut")
-							Select Case CType(e.Item("Key"), Keys)
+							Select Case CType(e.Argument("Key"), Keys)
 								Case Keys.Back
 								Case Keys.Clear
 
@@ -226,6 +226,6 @@ Public Class HotKeyBusinessItem
 		MyBase.OnLayout()
 		' Makes Input_Shortcut treat key combinations as shortcuts. It is reapplied on every
 		' layout pass.
-		CType(Host.Item("Input_Shortcut"), Controls.InputControl).m_HandleAsShortcut = True
+		CType(Host.Control("Input_Shortcut"), Controls.InputControl).m_HandleAsShortcut = True
 	End Sub
 End Class

@@ -52,7 +52,7 @@ Public Class LocalizableMessageTranslator
             Try
                 ' The language goes as two digits, e.g. 7 becomes "07". On failure the
                 ' untranslated value is returned.
-                Return Me.m_Portal.Translation.GetFieldCaption(value, languageNumber.ToString("00"))
+                Return Me.m_Portal.Translation.GetFieldCaption(value, languageNumber.ToString("00"), "")
             Catch
                 Return value
             End Try

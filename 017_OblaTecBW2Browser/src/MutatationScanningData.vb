@@ -1,5 +1,7 @@
 ''' <summary>
-''' Plain count holder with no logic; every count starts at 0.
+''' What a scan of the change tracking found: mutation rows to delete, business objects whose
+''' mutations are missing (without and with cached properties), and items of deleted business
+''' objects.
 ''' </summary>
 Public Class MutatationScanningData
     Public Property TotalDeleteMutationCount As Integer

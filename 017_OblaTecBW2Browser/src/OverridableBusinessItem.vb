@@ -30,14 +30,14 @@ Public Class OverridableBusinessItem
 			BusinessObjectOverride.Properties("BusinessObjectSetting_Overridden").Value = True
 
 			BusinessObjectOverride.SaveAndCloseToDBScript(SqlScript, False)
-			PostServerEvent(SqlScript, ServerEventEnum.ItemCreated, Long.MaxValue, Long.MaxValue, "")
+			PostServerEvent(SqlScript, ServerEventEnum.CreateEvent, Long.MaxValue, Long.MaxValue, "")
 			SqlScript.Execute()
 
 			' Only a TreeGrid caller is updated in place, and only if it has an ID column and
 			' a BW2OverriddenObject column. Any other caller is left unchanged.
 			If TypeOf ActionCallerInfo.CallingObject Is TreeGrid Then
 				With DirectCast(ActionCallerInfo.CallingObject, TreeGrid)
-					If .IDColumn <> "" AndAlso .InnerTable.Columns.Contains("BW2OverriddenObject") Then
+					If .IDColumn <> "" AndAlso .InnerTable.Columns.Exists("BW2OverriddenObject") Then
 						.InnerTable.SetValue(.InnerTable.GetRowIndex(ID, .IDColumn), "BW2OverriddenObject", True)
 						.RefreshDataLocal()
 					End If

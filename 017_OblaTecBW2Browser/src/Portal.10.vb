@@ -92,7 +92,7 @@ Partial Public Class Portal
                 If SolutionGuid <> "d09c0f31-f7ca-4d8a-8dbc-a4df3b137ea7" OrElse
                                         objBO.BusinessSolutionGUID = SolutionGuid Then
 
-                    If objBO.m_ExportDataStyle <> ExportDataStyle.None Then
+                    If objBO.m_ExportDataStyle <> BusinessObjectInfo.ExportDataStyle.None Then
                         'To be exported is the current BO (in the BABW2).
                         'or the solution data of it is present and the Solutions is given (On import)
                         If objBO.BusinessSolutionGUID = SolutionGuid OrElse objBO.m_ExportSQLWhere <> "" OrElse objBO.GetSolutionGuidPropertyName <> "" Then

@@ -24,7 +24,7 @@ Partial Public Class Portal
         boidfield = ""
         For i As Integer = 0 To tnew.Columns.Count - 1
             Try
-                Dim tmp As String = tnew.Columns(i).Name.ToLower(CultureInfo.InvariantCulture)
+                Dim tmp As String = tnew.Columns.Column(i).Name.ToLower(CultureInfo.InvariantCulture)
                 If Not tmp.StartsWith("item_") Then
                     If tmp.EndsWith("_id") Then
                         If tmp.Substring(0, tmp.Length - 3).IndexOf("_") < 0 Then
@@ -78,28 +78,28 @@ Partial Public Class Portal
                             Dim different As Boolean = False
                             Try
                                 For col As Integer = 0 To tnew.Columns.Count - 1
-                                    Dim tc As Column = tnew.Columns(col)
+                                    Dim tc As Column = tnew.Columns.Column(col)
                                     Dim fn As String = tc.Name.ToLower(CultureInfo.InvariantCulture)
                                     If Not fn.StartsWith("item_") AndAlso Not fn.EndsWith("_id") AndAlso Not fn.EndsWith("_boid") AndAlso Not fn.EndsWith("_attachmentcount") Then
                                         If told.Columns(fn) Then
                                             Dim valnew As Object = tnew.GetValue(irnew, fn)
                                             Dim valold As Object = told.GetValue(irold, fn)
                                             Select Case tc.DataType
-                                                Case DataTypeEnum.Bool
+                                                Case DataTypeEnum.tBoolean
                                                     different = CBool(valnew) = CBool(valold)
-                                                Case DataTypeEnum.Byte
+                                                Case DataTypeEnum.tByte
                                                     different = CByte(valnew) = CByte(valold)
-                                                Case DataTypeEnum.Bytes
+                                                Case DataTypeEnum.tByteArray
                                                     different = (TextConverter.ByteArrayToText(FileManager.GetFileHash(CType(valnew, Byte()))) = TextConverter.ByteArrayToText(FileManager.GetFileHash(CType(valold, Byte()))))
-                                                Case DataTypeEnum.Date
+                                                Case DataTypeEnum.tDate
                                                     different = CDate(valnew) = CDate(valold)
-                                                Case DataTypeEnum.Decimal
+                                                Case DataTypeEnum.tDecimal
                                                     different = CDec(valnew) = CDec(valold)
-                                                Case DataTypeEnum.Double
+                                                Case DataTypeEnum.tDouble
                                                     different = CDbl(valnew) = CDbl(valold)
-                                                Case DataTypeEnum.Id, DataTypeEnum.Int, DataTypeEnum.Long
+                                                Case DataTypeEnum.tShort, DataTypeEnum.tInteger, DataTypeEnum.tLong
                                                     different = CLng(valnew) = CLng(valold)
-                                                Case DataTypeEnum.String, DataTypeEnum.Text
+                                                Case DataTypeEnum.tString, DataTypeEnum.tString
                                                     different = CStr(valnew) = CStr(valold)
                                                 Case Else
                                                     different = False
@@ -171,7 +171,7 @@ Partial Public Class Portal
                             If ti > 0 Then
                                 boidfield = _boidfield(ti)
                                 dbs.AddSelect("Xtable", "SELECT " & idfield & " FROM " & tablename & " WHERE " & idfield & "=" & id)
-                                dbs.AddIf(DBCondition.NotExists, "Xtable")
+                                dbs.AddIf(DBCondition.Empty, "Xtable")
                                 dbs.AddSQL("INSERT INTO " & tablename & " (" & idfield & "," & boidfield & ") VALUES (" & id & "," & m_App.Portal.ConfigurationInfo.BusinessObjectInfos(CStr(htBOMapper(CLng(tnew.GetValue(i, "Item_BOID"))))).ID & ")")
                                 dbs.AddEndIf()
                             Else
@@ -183,53 +183,53 @@ Partial Public Class Portal
                             Dim args() As Object = New Object(tnew.Columns.Count - 1) {}
                             Dim ii As Integer = 0
                             For col As Integer = 0 To tnew.Columns.Count - 1
-                                If tnew.Columns(col).Name.StartsWith(fieldpart, StringComparison.InvariantCultureIgnoreCase) AndAlso Not tnew.Columns(col).Name.StartsWith("Item_") AndAlso tnew.Columns(col).Name <> idfield AndAlso tnew.Columns(col).Name <> boidfield Then
-                                    If DontUpdateFieldsHT Is Nothing OrElse Not DontUpdateFieldsHT.ContainsKey(tnew.Columns(col).Name) Then
-                                        Select Case tnew.Columns(col).DataType
-                                            Case DataTypeEnum.String
+                                If tnew.Columns.Column(col).Name.StartsWith(fieldpart, StringComparison.InvariantCultureIgnoreCase) AndAlso Not tnew.Columns.Column(col).Name.StartsWith("Item_") AndAlso tnew.Columns.Column(col).Name <> idfield AndAlso tnew.Columns.Column(col).Name <> boidfield Then
+                                    If DontUpdateFieldsHT Is Nothing OrElse Not DontUpdateFieldsHT.ContainsKey(tnew.Columns.Column(col).Name) Then
+                                        Select Case tnew.Columns.Column(col).DataType
+                                            Case DataTypeEnum.tString
                                                 args(ii) = CStr(tnew.GetValue(i, col))
                                                 ii += 1
-                                                sql &= tnew.Columns(col).Name & "=@" & ii & ","
-                                            Case DataTypeEnum.Text
+                                                sql &= tnew.Columns.Column(col).Name & "=@" & ii & ","
+                                            Case DataTypeEnum.tString
                                                 If CStr(tnew.GetValue(i, col)) = "" Then
-                                                    sql &= tnew.Columns(col).Name & " = NULL,"
+                                                    sql &= tnew.Columns.Column(col).Name & " = NULL,"
                                                 Else
                                                     args(ii) = CStr(tnew.GetValue(i, col))
                                                     ii += 1
-                                                    sql &= tnew.Columns(col).Name & "=@" & ii & ","
+                                                    sql &= tnew.Columns.Column(col).Name & "=@" & ii & ","
                                                 End If
-                                            Case DataTypeEnum.Bool
-                                                sql &= tnew.Columns(col).Name & " = " & Math.Abs(CInt(tnew.GetValue(i, col))) & ","
-                                            Case DataTypeEnum.Bytes
-                                                Select Case tnew.Columns(col).Name
+                                            Case DataTypeEnum.tBoolean
+                                                sql &= tnew.Columns.Column(col).Name & " = " & Math.Abs(CInt(tnew.GetValue(i, col))) & ","
+                                            Case DataTypeEnum.tByteArray
+                                                Select Case tnew.Columns.Column(col).Name
                                                     Case "Image_Picture"
-                                                        Dim colObj As Object = tnew.GetValue(i, tnew.Columns(col).Name)
+                                                        Dim colObj As Object = tnew.GetValue(i, tnew.Columns.Column(col).Name)
                                                         Dim _lFields As System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object)) = _
                                                          New System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object))()
                                                         _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("Image", CType(colObj, Byte())))
                                                         _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", CLng(id)))
                                                         dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_Image_Picture", _lFields)
                                                     Case "Stream_Stream0"
-                                                        Dim colObj As Object = tnew.GetValue(i, tnew.Columns(col).Name)
+                                                        Dim colObj As Object = tnew.GetValue(i, tnew.Columns.Column(col).Name)
                                                         Dim _lFields As System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object)) = _
                                                          New System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object))()
                                                         _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("Image", CType(colObj, Byte())))
                                                         _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", CLng(id)))
                                                         dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_Stream_Stream0", _lFields)
                                                     Case "Stream_Stream1", "Stream_Stream2", "Stream_Stream3", "Stream_Stream4", "Stream_Stream5"
-                                                        Dim colObj As Object = tnew.GetValue(i, tnew.Columns(col).Name)
+                                                        Dim colObj As Object = tnew.GetValue(i, tnew.Columns.Column(col).Name)
                                                         Dim _lFields As System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object)) = _
                                                          New System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object))()
                                                         _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("Image", CType(colObj, Byte())))
                                                         _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", CLng(id)))
-                                                        dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_" & tnew.Columns(col).Name, _lFields)
+                                                        dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_" & tnew.Columns.Column(col).Name, _lFields)
                                                     Case Else
                                                         If Application.Interactive Then
-                                                            MsgBox("unhandled stream-field: " & tnew.Columns(col).Name)
+                                                            MsgBox("unhandled stream-field: " & tnew.Columns.Column(col).Name)
                                                         End If
                                                 End Select
                                             Case Else
-                                                sql &= tnew.Columns(col).Name & " = " & CDBStr(tnew.GetValue(i, col)) & ","
+                                                sql &= tnew.Columns.Column(col).Name & " = " & CDBStr(tnew.GetValue(i, col)) & ","
                                         End Select
                                     End If
                                 End If
@@ -258,18 +258,18 @@ Partial Public Class Portal
                             Dim args() As Object = New Object(tnew.Columns.Count - 1) {}
                             Dim ii As Integer = 0
                             For col As Integer = 0 To tnew.Columns.Count - 1
-                                If tnew.Columns(col).Name.StartsWith(fieldpart, StringComparison.InvariantCultureIgnoreCase) AndAlso Not tnew.Columns(col).Name.StartsWith("Item_") AndAlso tnew.Columns(col).Name <> idfield AndAlso tnew.Columns(col).Name <> boidfield Then
+                                If tnew.Columns.Column(col).Name.StartsWith(fieldpart, StringComparison.InvariantCultureIgnoreCase) AndAlso Not tnew.Columns.Column(col).Name.StartsWith("Item_") AndAlso tnew.Columns.Column(col).Name <> idfield AndAlso tnew.Columns.Column(col).Name <> boidfield Then
 
-                                    Select Case tnew.Columns(col).DataType
-                                        Case DataTypeEnum.Bytes
+                                    Select Case tnew.Columns.Column(col).DataType
+                                        Case DataTypeEnum.tByteArray
                                             'append images
-                                        Case DataTypeEnum.String
-                                            sql &= tnew.Columns(col).Name & ","
+                                        Case DataTypeEnum.tString
+                                            sql &= tnew.Columns.Column(col).Name & ","
                                             args(ii) = CStr(tnew.GetValue(i, col))
                                             ii += 1
                                             sql2 &= "@" & ii & ","
-                                        Case DataTypeEnum.Text
-                                            sql &= tnew.Columns(col).Name & ","
+                                        Case DataTypeEnum.tString
+                                            sql &= tnew.Columns.Column(col).Name & ","
                                             If CStr(tnew.GetValue(i, col)) = "" Then
                                                 sql2 &= "NULL,"
                                             Else
@@ -277,11 +277,11 @@ Partial Public Class Portal
                                                 ii += 1
                                                 sql2 &= "@" & ii & ","
                                             End If
-                                        Case DataTypeEnum.Bool
-                                            sql &= tnew.Columns(col).Name & ","
+                                        Case DataTypeEnum.tBoolean
+                                            sql &= tnew.Columns.Column(col).Name & ","
                                             sql2 &= Math.Abs(CInt(tnew.GetValue(i, col))) & ","
                                         Case Else
-                                            sql &= tnew.Columns(col).Name & ","
+                                            sql &= tnew.Columns.Column(col).Name & ","
                                             sql2 &= tnew.GetValueSQL(i, col, True) & ","
                                     End Select
                                 End If
@@ -292,33 +292,33 @@ Partial Public Class Portal
                             dbs.AddSQL(sql, args)
 
                             For col As Integer = 0 To tnew.Columns.Count - 1
-                                Select Case tnew.Columns(col).DataType
-                                    Case DataTypeEnum.Bytes
-                                        Select Case tnew.Columns(col).Name
+                                Select Case tnew.Columns.Column(col).DataType
+                                    Case DataTypeEnum.tByteArray
+                                        Select Case tnew.Columns.Column(col).Name
                                             Case "Image_Picture"
-                                                Dim colObj As Object = tnew.GetValue(i, tnew.Columns(col).Name)
+                                                Dim colObj As Object = tnew.GetValue(i, tnew.Columns.Column(col).Name)
                                                 Dim _lFields As System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object)) = _
                                                  New System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object))()
                                                 _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("Image", CType(colObj, Byte())))
                                                 _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", CStr("[{ResultSet.Items.Item_ID}]")))
                                                 dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_Image_Picture", _lFields)
                                             Case "Stream_Stream0"
-                                                Dim colObj As Object = tnew.GetValue(i, tnew.Columns(col).Name)
+                                                Dim colObj As Object = tnew.GetValue(i, tnew.Columns.Column(col).Name)
                                                 Dim _lFields As System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object)) = _
                                                  New System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object))()
                                                 _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("Image", CType(colObj, Byte())))
                                                 _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", CStr("[{ResultSet.Items.Item_ID}]")))
                                                 dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_Stream_Stream0", _lFields)
                                             Case "Stream_Stream1", "Stream_Stream2", "Stream_Stream3", "Stream_Stream4", "Stream_Stream5"
-                                                Dim colObj As Object = tnew.GetValue(i, tnew.Columns(col).Name)
+                                                Dim colObj As Object = tnew.GetValue(i, tnew.Columns.Column(col).Name)
                                                 Dim _lFields As System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object)) = _
                                                  New System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object))()
                                                 _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("Image", CType(colObj, Byte())))
                                                 _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", CStr("[{ResultSet.Items.Item_ID}]")))
-                                                dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_" & tnew.Columns(col).Name, _lFields)
+                                                dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_" & tnew.Columns.Column(col).Name, _lFields)
                                             Case Else
                                                 If Application.Interactive Then
-                                                    MsgBox("unhandled stream-field: " & tnew.Columns(col).Name)
+                                                    MsgBox("unhandled stream-field: " & tnew.Columns.Column(col).Name)
                                                 End If
                                         End Select
                                     Case Else

@@ -30,13 +30,13 @@ Partial Public Class Portal
         Application.StatusProgressText = "Scanning Database..."
         Application.StatusProgressPercent = 20
 
-        Dim iService As [Shared].IRegenerateMutationService = ContainerFactory.GetItem(Of [Shared].IRegenerateMutationService)(Nothing)
+        Dim iService As IRegenerateMutationService = ContainerFactory.GetItem(Of IRegenerateMutationService)(Nothing)
 
         Try
 
             Application.Hourglass()
 
-            Dim MutationData As [Shared].MutatationScanningData = iService.ScanningDatabase()
+            Dim MutationData As MutatationScanningData = iService.ScanningDatabase()
 
 
             Dim Buttons As MsgBoxStyle = MsgBoxStyle.Information
@@ -84,7 +84,7 @@ Partial Public Class Portal
                                              End Sub, Nothing)
 
                 ' The cache is refreshed only after a cleanup has run.
-                UpdateCache(Nothing, -1)
+                UpdateCache(CType(Nothing, IProgressBarProvider), -1)
 
             End If
 
@@ -559,7 +559,7 @@ Partial Public Class Portal
                         Dim PropertyInfo As PropertyInfo = Bo.PropertyInfos.Item(pi)
 
                         Select Case PropertyInfo.m_ContentType
-                            Case OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Phone, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Fax, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Mobile, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Postfach, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Email
+                            Case OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctPhoneNumber, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctFaxNumber, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctCellPhone, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctEmailAddress
 
                                 Dim ItemTable As DatabaseTableInfo = ConfigurationInfo.GetTableInfo(PropertyInfo.m_Table)
                                 RunNumber += 1
@@ -611,7 +611,7 @@ Partial Public Class Portal
                             Dim PropertyType As Byte
                             Dim j As Integer
                             PropertyType = CType(listPropertyContentType.Item(i - 1), Byte)
-                            If PropertyType = OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Email Then
+                            If PropertyType = OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctEmailAddress Then
                                 For j = 0 To CurrentTable.RowCount - 1
                                     Dim Searchstring As String = CType(CurrentTable.GetValue(j, 1), String)
                                     If Not Searchstring = "" Then

@@ -97,11 +97,11 @@ Partial Public Class Portal
                         oDatabaseScript.AddMark("Objects still locked")
                         ' The lock check is queued ahead of the deletes in the same transaction,
                         ' so no delete runs past it.
-                        oDatabaseScript.AddCheck(CheckType.RecordSetNotEmpty, "SELECT ItemLock_Item_ID FROM tbw2ItemsLocks WHERE ItemLock_Item_BOID=" + CStr(dPrimaryBOInfo.ID))
+                        oDatabaseScript.AddCheck(CheckType.NonEmpty, "SELECT ItemLock_Item_ID FROM tbw2ItemsLocks WHERE ItemLock_Item_BOID=" + CStr(dPrimaryBOInfo.ID))
                         oDatabaseScript.AddMark("Deleting items")
 
                         For Each sTable As String In Split(dPrimaryBOInfo.Tables, ";")
-                            Dim ti As TableInfo = ConfigurationInfo.GetTableInfo(sTable)
+                            Dim ti As DatabaseTableInfo = ConfigurationInfo.GetTableInfo(sTable)
                             ' These rows are matched by business object ID, so every item of the
                             ' type is removed at once. Per-item deletes match on prefix plus "ID"
                             ' instead.
@@ -261,7 +261,7 @@ Partial Public Class Portal
                     lParentID = CLng(oItem.Key)
                     Dim oBOI As BusinessObjectInfo = CType(oItem.Value, BusinessObjectInfo)
 
-                    Dim oGuid As Guid = Guid.NewGuid()
+                    Dim oGuid As Guid = System.Guid.NewGuid()
                     Dim oGuidString As String = oGuid.ToString()
 
                     ' One lock row is written per item, tagged with a new instance GUID and this
@@ -328,7 +328,7 @@ Partial Public Class Portal
                             ' Reads Item_Guid through tbw2Items, so it has to be queued before
                             ' that item's tbw2Items row is deleted below.
                             dbs.AddSelect("del_override", "SELECT BusinessObjectSetting_ID FROM tbw2BusinessObjectSettings WHERE BusinessObjectSetting_Item_Guid = (SELECT Item_Guid FROM tbw2Items WHERE Item_ID = " + CStr(lParentID) + ")")
-                            dbs.AddIf(DBCondition.Exists, "del_override")
+                            dbs.AddIf(DBCondition.NonEmpty, "del_override")
                             dbs.AddSQL("DELETE FROM tbw2BusinessObjectSettings WHERE BusinessObjectSetting_ID=[{ResultSet.del_override.BusinessObjectSetting_ID}]")
                             dbs.AddSQL("DELETE FROM tbw2Items WHERE Item_ID=[{ResultSet.del_override.BusinessObjectSetting_ID}]")
                             dbs.AddEndIf()
@@ -336,7 +336,7 @@ Partial Public Class Portal
 
                         ' Items without mutation tracking lose their history and pending cache
                         ' updates. Tracked items keep a delete mutation instead.
-                        If oBOI.TrackMutations = TrackMutationType.DoNotTrackMutations Then
+                        If oBOI.TrackMutations = TrackMutationType.NoTracking Then
                             dbs.AddSQL("DELETE FROM tbw2Items WHERE Item_ID = " + CStr(lParentID))
                             dbs.AddSQL("DELETE FROM tbw2Mutations WHERE Mutation_Item_ID = " + CStr(lParentID))
                             dbs.AddSQL("DELAYED DELETE FROM tbw2CacheUpdates WHERE CacheUpdate_Item_ID = " + CStr(lParentID))
@@ -350,18 +350,18 @@ Partial Public Class Portal
                             ' Only types with cached properties queue a cache update for the
                             ' delete.
                             If oBOI.CachedProperties <> "" Then
-                                dbs.AddSQL("DELAYED INSERT INTO tbw2CacheUpdates (CacheUpdate_Item_ID, CacheUpdate_Item_BOID, CacheUpdate_MutationType) VALUES (" + CStr(lParentID) + ", " + CStr(oBOI.ID) + ", " + CStr(CInt(MutationTypeEnum.DeleteItem)) + ")")
+                                dbs.AddSQL("DELAYED INSERT INTO tbw2CacheUpdates (CacheUpdate_Item_ID, CacheUpdate_Item_BOID, CacheUpdate_MutationType) VALUES (" + CStr(lParentID) + ", " + CStr(oBOI.ID) + ", " + CStr(CInt(DBMutationType.Delete)) + ")")
                             Else
-                                If oBOI.TrackMutations = TrackMutationType.TrackCacheRelatedMutations Then
+                                If oBOI.TrackMutations = TrackMutationType.Mutation Then
                                     dbs.AddSQL("DELAYED DELETE FROM tbw2CacheUpdates WHERE CacheUpdate_Item_ID = " + CStr(lParentID))
                                 End If
                             End If
                         End If
 
                         If oBOI.AllowServerEventsCreateUpdateDelete Then
-                            PostServerEvent(dbs, ServerEventEnum.DeleteItem, lParentID, oBOI.ID, User.ID, Long.MaxValue, "", "")
+                            PostServerEvent(dbs, ServerEventEnum.DeleteEvent, lParentID, oBOI.ID, User.ID, Long.MaxValue, "", "")
                         Else
-                            PostLocalServerEvent(dbs, ServerEventEnum.DeleteItem, lParentID, oBOI.ID, User.ID, Long.MaxValue, "", "")
+                            PostLocalServerEvent(dbs, ServerEventEnum.DeleteEvent, lParentID, oBOI.ID, User.ID, Long.MaxValue, "", "")
                         End If
 
                     Next
@@ -455,7 +455,7 @@ Partial Public Class Portal
 
                             ' Item1 is the recalculated parent and Item2 the deleted child. The
                             ' child's ID travels in the event data.
-                            Dim oServerEventInfo As New ServerEventInfo(ServerEventEnum.UpdateItem, itemsGroup.Item1.Id, itemsGroup.Item1.Boid, User.ID, Long.MaxValue, "", "")
+                            Dim oServerEventInfo As New ServerEventInfo(ServerEventEnum.UpdateEvent, itemsGroup.Item1.Id, itemsGroup.Item1.Boid, User.ID, Long.MaxValue, "", "")
                             oServerEventInfo.DataDictionary.Add("ChildItem", itemsGroup.Item2.Id.ToString())
                             If ConfigurationInfo.BusinessObjectInfos(itemsGroup.Item1.Boid).AllowServerEventsCreateUpdateDelete Then
                                 PostServerEvent(dbs, oServerEventInfo, ServerEventContext.TargetType.All)

@@ -144,7 +144,7 @@ Partial Public Class Portal
                             s = "SELECT TreeStructureNode_ID, TreeStructureNode_BOID" & " FROM tbw2TreeStructuresNodes" & " WHERE TreeStructureNode_TreeStructure_ID=[{ResultSet.Root.TreeStructure_ID}]" & " AND TreeStructureNode_Order>[{ResultSet.Root.TSN_Order}]" & " AND TreeStructureNode_Level>[{ResultSet.Root.TSN_Level}]" & " AND (NOT EXISTS " & sOrder & " OR TreeStructureNode_Order<" & sMinOrder & ")"
                             ' The descendant select uses Root's columns as placeholders, so it is
                             ' wrapped in a condition on the Root result.
-                            dbs.AddIf(DBCondition.GT, "Root")
+                            dbs.AddIf(DBCondition.NonEmpty, "Root")
                             dbs.AddSelect("0", s)
                             dbs.AddEndIf()
                             verif = 1
@@ -185,7 +185,7 @@ Partial Public Class Portal
                                     dbs.AddSelect(k, basesql)
                                     ti = Nothing
 
-                                ElseIf pi.m_DeleteType = PropertyInfo.DeleteTypeEnum.DefaultAction AndAlso IsInBOGroup(pi.m_BrowseGUID, boi) Then
+                                ElseIf pi.m_DeleteType = PropertyInfo.DeleteTypeEnum.KillItem AndAlso IsInBOGroup(pi.m_BrowseGUID, boi) Then
 
                                     Dim ti As DatabaseTableInfo
                                     ti = ConfigurationInfo.GetTableInfo(pi.m_Table)
@@ -231,7 +231,7 @@ Partial Public Class Portal
                                         ' this parent/child pair. That pair is what gets reported
                                         ' as the blocking dependency.
                                         dbs.AddMark(New Dependency(boi.ID, b.ID))
-                                        dbs.AddCheck(CheckType.RecordMustNotExists, basesql)
+                                        dbs.AddCheck(CheckType.Empty, basesql)
                                         DeleteInfo.checkstms.Add(basesql, 1)
                                         verif += 1
                                     End If
@@ -423,7 +423,7 @@ Partial Public Class Portal
 
 
             Dim ibo As BusinessItem
-            ibo = Me.Application.OpenItem(dep.Child, OpenStyle.DefaultOpenStyle, Nothing)
+            ibo = Me.Application.OpenItem(dep.Child, OpenStyle.Normal, Nothing)
             Dim ibo1 As BusinessItem
             ibo1 = Me.Application.CreateItem(ibo.BusinessObject.GUID, False)
 

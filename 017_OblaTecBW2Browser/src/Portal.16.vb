@@ -197,7 +197,7 @@ Partial Public Class Portal
 
                 Else
 
-                    Dim sql2 As String = Me.GetLanguageSQL(sourceTableName, User.m_Languages, "", "", GetLanguageSQLOption.relatedcaptions, boi)
+                    Dim sql2 As String = Me.GetLanguageSQL(sourceTableName, User.m_Languages, "", "", 0, boi)
 
                     bsp = sourceTableName & Format(User.m_Languages(0), "00")
 

@@ -94,7 +94,7 @@ Partial Public Class Portal
                                 regEntryItem.Properties("UserRegistryEntry_User_ID").Value = Me.User.ID
                             End If
                         Else
-                            regEntryItem = Me.Application.OpenItem(tableSettingID, BusinessItem.OpenStyle.openReadWrite, Me.ConfigurationInfo.BusinessObjectInfos(regEntryBOID))
+                            regEntryItem = Me.Application.OpenItem(tableSettingID, BusinessItem.OpenStyle.OpenForWrite, Me.ConfigurationInfo.BusinessObjectInfos(regEntryBOID))
                         End If
                         regEntryItem.Properties("UserRegistryEntry_Value").Value = Value
                         regEntryItem.SaveAndClose()
@@ -200,7 +200,7 @@ Partial Public Class Portal
                     regEntryItem.Properties("UserRegistryEntry_RegistryEntry_ID").Value = cacheItem.ID
                     regEntryItem.Properties("UserRegistryEntry_User_ID").Value = UserID
                 Else
-                    regEntryItem = Me.Application.OpenItem(tableSettingID, BusinessItem.OpenStyle.openReadWrite, Me.ConfigurationInfo.BusinessObjectInfos(regEntryBOID))
+                    regEntryItem = Me.Application.OpenItem(tableSettingID, BusinessItem.OpenStyle.OpenForWrite, Me.ConfigurationInfo.BusinessObjectInfos(regEntryBOID))
                 End If
                 regEntryItem.Properties("UserRegistryEntry_Value").Value = Value
                 ' With a DBScript the save goes into that script instead of running at once.
@@ -629,7 +629,7 @@ Partial Public Class Portal
         ' Nothing is written unless the business object tracks mutations.
         If boi.TrackMutations Then
             Dim dbmutationtype As DBMutationType = DBMutationType.Delete
-            Dim mutationBOTypes As BOMutationTypes = boi.TrackMutations
+            Dim mutationBOTypes As TrackMutationType = boi.TrackMutations
             ' An empty GUID is written as SQL NULL. A value starting with "[{" is quoted without
             ' CDBStr, so it stays verbatim in the SQL.
             If guid = "" Then

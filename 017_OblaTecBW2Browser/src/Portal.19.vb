@@ -18,7 +18,7 @@ Partial Public Class Portal
             If ItemIsNew Then
                 mutationType = DBMutationType.Create
             Else
-                mutationType = DBMutationType.Update
+                mutationType = DBMutationType.Change
             End If
             Select Case boi.TrackMutations
                 Case Else
@@ -69,7 +69,7 @@ Partial Public Class Portal
         Dim CachedPropertiesUsed = boi.CachedProperties.Length > 0
         If boi.TrackMutations > 0 Then
             Dim mutationType As DBMutationType
-            mutationType = DBMutationType.Update
+            mutationType = DBMutationType.Change
             Select Case boi.TrackMutations
                 Case Else
                     dbs.AddSQL("INSERT INTO tbw2Mutations (Mutation_Item_ID, Mutation_Item_BOID, Mutation_Session_ID, Mutation_CacheRelated, Mutation_Type, Mutation_User_ID) VALUES (" & ForEachExpr & "," & boid & "," & SessionID & "," & Math.Abs(CInt(CachedPropertiesUsed)) & "," & CByte(mutationType) & "," & User.ID & ")")
@@ -102,9 +102,9 @@ Partial Public Class Portal
         Dim boi = Me.ConfigurationInfo.BusinessObjectInfos(boid)
         dbs.AddSQL("INSERT INTO tbw2ItemsLocks (ItemLock_InstanceGuid, ItemLock_Item_ID, ItemLock_Item_BOID, ItemLock_Session_Guid) VALUES ('" & Replace(lockGuid, "'", "''") & "', " & itemID & "," & boid & ",'" & SessionGuid & "')")
         If boi.AllowServerEventsLockUnlock Then
-            PostServerEvent(dbs, ServerEventEnum.ItemLocked, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
+            PostServerEvent(dbs, ServerEventEnum.LockEvent, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
         Else
-            PostLocalServerEvent(dbs, ServerEventEnum.ItemLocked, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
+            PostLocalServerEvent(dbs, ServerEventEnum.LockEvent, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
         End If
     End Sub
 
@@ -113,9 +113,9 @@ Partial Public Class Portal
         ' SurviveSessionClose is stored as 1 or 0 through the same Abs(CInt()) conversion.
         dbs.AddSQL("INSERT INTO tbw2ItemsLocks (ItemLock_InstanceGuid, ItemLock_Item_ID, ItemLock_Item_BOID, ItemLock_Session_Guid, ItemLock_SurviveSessionClose) VALUES ('" & Replace(lockGuid, "'", "''") & "', " & itemID & "," & boid & ",'" & SessionGuid & "'," & Math.Abs(CInt(SurviveSessionClose)) & ")")
         If boi.AllowServerEventsLockUnlock Then
-            PostServerEvent(dbs, ServerEventEnum.ItemLocked, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
+            PostServerEvent(dbs, ServerEventEnum.LockEvent, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
         Else
-            PostLocalServerEvent(dbs, ServerEventEnum.ItemLocked, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
+            PostLocalServerEvent(dbs, ServerEventEnum.LockEvent, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
         End If
     End Sub
     ''' <summary>
@@ -125,9 +125,9 @@ Partial Public Class Portal
         Dim boi = Me.ConfigurationInfo.BusinessObjectInfos(boid)
         dbs.AddSQL("DELETE FROM tbw2ItemsLocks WHERE ItemLock_InstanceGuid = '" & Replace(lockGuid, "'", "''") & "'")
         If boi.AllowServerEventsLockUnlock Then
-            PostServerEvent(dbs, ServerEventEnum.ItemUnlocked, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
+            PostServerEvent(dbs, ServerEventEnum.UnlockEvent, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
         Else
-            PostLocalServerEvent(dbs, ServerEventEnum.ItemUnlocked, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
+            PostLocalServerEvent(dbs, ServerEventEnum.UnlockEvent, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
         End If
     End Sub
     ''' <summary>
@@ -137,9 +137,9 @@ Partial Public Class Portal
         Dim boi = Me.ConfigurationInfo.BusinessObjectInfos(boid)
         dbs.AddSQL("DELETE FROM tbw2ItemsLocks WHERE ItemLock_Item_ID=" & itemID)
         If boi.AllowServerEventsLockUnlock Then
-            PostServerEvent(dbs, ServerEventEnum.ItemUnlocked, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
+            PostServerEvent(dbs, ServerEventEnum.UnlockEvent, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
         Else
-            PostLocalServerEvent(dbs, ServerEventEnum.ItemUnlocked, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
+            PostLocalServerEvent(dbs, ServerEventEnum.UnlockEvent, itemID, boi.ID, User.ID, Long.MaxValue, "", "")
         End If
     End Sub
 

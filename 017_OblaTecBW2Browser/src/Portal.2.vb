@@ -640,7 +640,7 @@ Partial Public Class Portal
         Dim de As IDictionaryEnumerator = Me.m_App.m_AssembyHashCodes.GetEnumerator
         While de.MoveNext()
             Dim kv As DictionaryEntry = CType(de.Current, DictionaryEntry)
-            Dim asname As String = System.IO.Path.GetFileName(DirectCast(kv.Key, Assembly).Location)
+            Dim asname As String = System.IO.Path.GetFileName(DirectCast(kv.Key, System.Reflection.Assembly).Location)
             Dim hash As String = TextConverter.ByteArrayToText(CType(kv.Value, Byte()))
             If Not m_TrustedAssemblies.ContainsKey(hash) Then
                 Throw New BW2SecurityException(String.Format("Verification failed for assembly {0}. Hash code does not match any portal assembly", asname))

@@ -273,7 +273,7 @@ Partial Public Class Portal
             Case ServerEventEnum.DeleteEvent
                 Application.RaiseItemDeleted(se)
 
-            Case ServerEventEnum.NewEvent
+            Case ServerEventEnum.CreateEvent
                 Application.RaiseItemCreated(se)
 
             Case ServerEventEnum.ShuttingDownEvent
@@ -412,7 +412,7 @@ Partial Public Class Portal
                     RaiseEvent ServerEvent(se)
                 End If
 
-            Case ServerEventEnum.GetTraceLogsCommand
+            Case ServerEventEnum.TracingConfigurationRequest
                 ' Tracing commands for another session are dropped without being forwarded.
                 If se.ServerEvent_Destination_ID = SessionID Then
                     Dim e As New ItemEventArgs(se)
@@ -506,8 +506,8 @@ Partial Public Class Portal
                             ' session again itself.
                             If se.ServerEvent_Source_ID = m_User.ID AndAlso se.ServerEvent_Session_ID = SessionID Then
                                 Select Case eventType
-                                    Case ServerEventEnum.NewEvent, ServerEventEnum.DeleteEvent, ServerEventEnum.RenameEvent,
-                                         ServerEventEnum.LockEvent, ServerEventEnum.LinkEvent, ServerEventEnum.UnlinkEvent,
+                                    Case ServerEventEnum.CreateEvent, ServerEventEnum.DeleteEvent, ServerEventEnum.UpdateEvent,
+                                         ServerEventEnum.LockEvent, ServerEventEnum.ParentPropertyChangedEvent, ServerEventEnum.RefreshRelatedItemEvent,
                                          ServerEventEnum.UnlockEvent, ServerEventEnum.UpdateEvent,
                                          CType(1024, ServerEventEnum) To CType(8191, ServerEventEnum)
                                         process = False

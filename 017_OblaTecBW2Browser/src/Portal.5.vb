@@ -135,14 +135,14 @@ Partial Public Class Portal
     For io As Integer = 0 To selist.Count - 1   ' check list for events
       serverevent = CType(selist(io), ServerEvent)
       Select Case serverevent.ServerEvent_Type_ID
-        Case ServerEventEnum.ITEMLOCKED
+        Case ServerEventEnum.LockEvent
           If Not Me.m_lockedItems.ContainsKey(serverevent.ServerEvent_Item_ID) Then
             If lockedItems Is Nothing Then lockedItems = New Hashtable
             ' A later lock of the same item before its unlock replaces the stored index, so only
             ' that later lock is paired.
             lockedItems(serverevent.ServerEvent_Item_ID) = io
           End If
-        Case ServerEventEnum.ITEMUNLOCKED
+        Case ServerEventEnum.UnlockEvent
           If Not lockedItems Is Nothing Then
             If lockedItems.ContainsKey(serverevent.ServerEvent_Item_ID) Then
               If oposlocked Is Nothing Then oposlocked = New ArrayList
@@ -179,7 +179,7 @@ Partial Public Class Portal
           eventcount += 1
           ' ITEMUPDATE and type ids 1024 to 4095 mark the item for a refresh. Keying by item id
           ' refreshes each item once, using the BOID of its last event.
-          If serverevent.ServerEvent_Type_ID = ServerEventEnum.ITEMUPDATE OrElse (serverevent.ServerEvent_Type_ID >= 1024 AndAlso serverevent.ServerEvent_Type_ID <= 4095) Then
+          If serverevent.ServerEvent_Type_ID = ServerEventEnum.UpdateEvent OrElse (serverevent.ServerEvent_Type_ID >= 1024 AndAlso serverevent.ServerEvent_Type_ID <= 4095) Then
             If localbos Is Nothing Then localbos = New Hashtable
             localbos(serverevent.ServerEvent_Item_ID) = serverevent.ServerEvent_Item_BOID
           End If
@@ -278,7 +278,7 @@ Partial Public Class Portal
     If Copy = False Then
       Try
         ' A failed open is swallowed and treated as a missing item, so a new one is created.
-        importitem = ReferenceItem.OpenItem(item_guid, table, BusinessItem.OpenStyle.ReadWrite, False)
+        importitem = ReferenceItem.OpenItem(item_guid, table, BusinessItem.OpenStyle.OpenForWrite, False)
       Catch
       End Try
     End If
@@ -352,11 +352,11 @@ Partial Public Class Portal
     For i = 0 To boi.PropertyInfos.Count - 1
       With boi.PropertyInfos(i)
         If Not String.Equals(.m_Table, "tbw2items", StringComparison.InvariantCultureIgnoreCase) Then
-          If .m_PropertyType = PropertyInfo.PropertyTypeEnum.ID Then
+          If .m_PropertyType = Infos.PropertyInfo.PropertyTypeEnum.ID Then
             Idproperties &= "," & .m_Name
             idpropertiesvalues(.m_Table) = .m_Name
             tables &= "," & .m_Table
-          ElseIf .m_PropertyType = PropertyInfo.PropertyTypeEnum.BOID Then
+          ElseIf .m_PropertyType = Infos.PropertyInfo.PropertyTypeEnum.BOID Then
             boidproperties &= "," & .m_Name
           ElseIf .m_BrowseGUID <> "" AndAlso .m_DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tID Then
             ' These two ID properties are not added to postaddprop.

@@ -18,12 +18,12 @@ Partial Public Class Portal
         Dim solutionInfo As Infos.BusinessSolutionInfo = ConfigurationInfo.BusinessSolutionInfos(SolutionGUID)
         ' A public system solution skips the owner check, but the developer flag is required
         ' in every case.
-        If (solutionInfo.Type <> Infos.BusinessSolutionInfo.SolutionType.PublicSystemSolution _
+        If (solutionInfo.Type <> Infos.BusinessSolutionInfo.BusinessSolutionType.PlatformService _
                 AndAlso (Not solutionInfo.IsSolutionOwner(User.GUID))) OrElse Not (User.IsSolutionDeveloper) Then
             Throw New BW2Global.BW2SecurityException("no export permission. you must be solution owner to do that.")
         End If
 
-        Dim exportItem As BusinessObjects.BusinessItem = Application.OpenItem(SolutionGUID, BusinessObjects.BusinessItem.OpenStyle.ReadOnly)
+        Dim exportItem As BusinessObjects.BusinessItem = Application.OpenItem(SolutionGUID, BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly)
 
 
         Dim solutionFileHeader As SystemSolution.SolutionFileHeader = New SystemSolution.SolutionFileHeader(exportItem)
@@ -277,7 +277,7 @@ Partial Public Class Portal
                             bw.Write(CBool(OpenStyle(ItemGuid)))
                             ' Each item is opened read-only and closed in Finally, even when
                             ' Export throws.
-                            Dim itmToExport As BusinessObjects.BusinessItem = m_App.m_StartItem.OpenItem(ItemGuid, BusinessObjects.BusinessItem.OpenStyle.ReadOnly, False, Nothing)
+                            Dim itmToExport As BusinessObjects.BusinessItem = m_App.m_StartItem.OpenItem(ItemGuid, BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, False, Nothing)
                             Try
                                 ' A failed export is traced and the loop moves on. The flag
                                 ' for that item is already written, and it is still included

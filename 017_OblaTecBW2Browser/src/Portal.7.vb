@@ -133,7 +133,7 @@ Partial Public Class Portal
                     End If
                 Next
             Catch ex As Exception
-                BW2Trace(ex, Me)
+                Trace.BW2Trace(ex, Me)
             End Try
         End If
         Dim SQLTables() As String = Split(SQLInsertTables, ",")
@@ -148,7 +148,7 @@ Partial Public Class Portal
         Next
         If Not TToDelete Is Nothing Then
             For i = 0 To TToDelete.Columns.Count - 1
-                If TToDelete.Columns.Column(i).DataType = DataTypeEnum.ServerSide Then
+                If TToDelete.Columns.Column(i).DataType = DataTypeEnum.tByteArray Then
                     If ConfigurationInfo.IsDBManagedColumn(TToDelete.Columns.Column(i).Name) Then
                         htItemSrvSide.Item(TToDelete.Columns.Column(i).Name) = True
                     End If
@@ -241,7 +241,7 @@ Partial Public Class Portal
 
                     Dim GuidlessColumns() As String = {"FileData_Name", "FileData_Description", "FileData_Type"}
                     Dim inssql As String = "INSERT INTO tbw2FilesData (FileData_Hashcode,FileData_Size,FileData_SizeUncompressed,FileData_IsCompressed," + Join(GuidlessColumns, ",") + ") VALUES ("
-                    inssql += ByteArrayToText(CType(tData.GetValue(i, "FileData_Hashcode"), Byte()))
+                    inssql += TextConverter.ByteArrayToText(CType(tData.GetValue(i, "FileData_Hashcode"), Byte()))
                     inssql += "," & tData.GetValue(i, "FileData_Size")
                     inssql += "," & tData.GetValue(i, "FileData_SizeUncompressed")
                     inssql += "," & Math.Abs(CInt(tData.GetValue(i, "FileData_IsCompressed")))
@@ -286,23 +286,23 @@ Partial Public Class Portal
                                     'sql needed
                                     Dim iSourceIdx As Integer = iDestinationIDXToSourceIDX(ColumnIdx)
                                     Select Case pcol.DataType
-                                        Case DataTypeEnum.ServerSide
-                                        Case DataTypeEnum.String
+                                        Case DataTypeEnum.tByteArray
+                                        Case DataTypeEnum.tString
                                             sqltext += "," + ColumnName
                                             params(parami) = CType(tData.GetValue(i, ColumnIdx), String)
                                             parami += 1
                                             values += ",@" + CStr(parami)
-                                        Case DataTypeEnum.FullText
+                                        Case DataTypeEnum.tUniqueID
                                             sqltext += "," + ColumnName
                                             If CStr(tData.GetValue(i, ColumnIdx)) = "" Then
                                                 values += ",NULL"
                                             Else
                                                 values += ",'" + Replace(CStr(tData.GetValue(i, ColumnIdx)), "'", "''") + "'"
                                             End If
-                                        Case DataTypeEnum.Boolean
+                                        Case DataTypeEnum.tBoolean
                                             sqltext += "," + ColumnName
                                             values += "," & Math.Abs(CInt(tData.GetValue(i, ColumnIdx)))
-                                        Case DataTypeEnum.Unknown, DataTypeEnum.Text
+                                        Case DataTypeEnum.tLong, DataTypeEnum.tString
                                             sqltext += "," + ColumnName
                                             If iSourceIdx >= 0 Then
                                                 If replaceowner(iSourceIdx, i) Then
@@ -354,18 +354,18 @@ ContinueColumnLoop:
                                 If String.Equals(CStr(htTranslateColumns(pcol.m_Name)), SQLTab, StringComparison.InvariantCultureIgnoreCase) Then
                                     'sql needed
                                     Select Case pcol.DataType
-                                        Case DataTypeEnum.String
+                                        Case DataTypeEnum.tString
                                             params(parami) = CStr(tData.GetValue(i, ColumnIdx))
                                             parami += 1
 
                                             SqlTxt += "," + ColumnName + "=@" + CStr(parami)
-                                        Case DataTypeEnum.FullText
+                                        Case DataTypeEnum.tUniqueID
                                             If CStr(tData.GetValue(i, ColumnIdx)) = "" Then
                                                 SqlTxt += "," + ColumnName + "=NULL"
                                             Else
                                                 SqlTxt += "," + ColumnName + "='" + Replace(CStr(tData.GetValue(i, ColumnIdx)), "'", "''") + "'"
                                             End If
-                                        Case DataTypeEnum.Boolean
+                                        Case DataTypeEnum.tBoolean
                                             SqlTxt += "," + ColumnName + "=" + CStr(Math.Abs(CInt(tData.GetValue(i, ColumnIdx))))
                                         Case Else
                                             If ColumnName = "File_FileData_ID" Then
@@ -390,18 +390,18 @@ continueupdatecolumnlabel:
                             If CLng(htDestinationBOID.Item(CLng(Newid))) <> 0 Then
                                 Dim oldboi As BusinessObjectInfo = ConfigurationInfo.BusinessObjectInfos(CLng(htDestinationBOID.Item(CLng(Newid))))
                                 If oldboi.AllowServerEventsCreateUpdateDelete Then
-                                    PostServerEvent(dbs, ServerEventEnum.OnItemDelete, CLng(Newid), oldboi.ID, User.ID, Long.MaxValue)
+                                    PostServerEvent(dbs, ServerEventEnum.DeleteEvent, CLng(Newid), oldboi.ID, User.ID, Long.MaxValue)
                                 Else
-                                    PostLocalServerEvent(dbs, ServerEventEnum.OnItemDelete, CLng(Newid), oldboi.ID, User.ID, Long.MaxValue)
+                                    PostLocalServerEvent(dbs, ServerEventEnum.DeleteEvent, CLng(Newid), oldboi.ID, User.ID, Long.MaxValue)
                                 End If
                                 WriteMutation(dbs, Newid, oldboi.ID)
                             End If
 
                             Dim newboi As BusinessObjectInfo = ConfigurationInfo.BusinessObjectInfos(CLng(BOID))
                             If newboi.AllowServerEventsCreateUpdateDelete Then
-                                PostServerEvent(dbs, ServerEventEnum.OnItemCreate, CLng(Newid), newboi.ID, User.ID, Long.MaxValue)
+                                PostServerEvent(dbs, ServerEventEnum.CreateEvent, CLng(Newid), newboi.ID, User.ID, Long.MaxValue)
                             Else
-                                PostLocalServerEvent(dbs, ServerEventEnum.OnItemCreate, CLng(Newid), newboi.ID, User.ID, Long.MaxValue)
+                                PostLocalServerEvent(dbs, ServerEventEnum.CreateEvent, CLng(Newid), newboi.ID, User.ID, Long.MaxValue)
                             End If
                             WriteMutation(dbs, Newid, newboi.ID)
                         End If
@@ -414,7 +414,7 @@ continueupdatecolumnlabel:
                         For ColumnIdx As Integer = 0 To tData.Columns.Count - 1
                             If htTranslateColumns.ContainsKey(tData.Columns.Column(ColumnIdx).m_Name) Then
                                 Select Case tData.Columns.Column(ColumnIdx).DataType
-                                    Case DataTypeEnum.ServerSide
+                                    Case DataTypeEnum.tByteArray
                                         Dim Params As New List(Of KeyValuePair(Of String, Object))
                                         Params.Add(New KeyValuePair(Of String, Object)("Image", CType(tData.GetValue(i, ColumnIdx), Byte())))
                                         Params.Add(New KeyValuePair(Of String, Object)("ID", Newid))

@@ -151,7 +151,7 @@ Partial Public Class Portal
                         ' their existing items' GUIDs. E.g. IDFields "A,B" gives a length of 3, so
                         ' fields 0 to 2 are renumbered.
                         If IsExportAsNewItems AndAlso field < GuidToIDFieldsListLength Then
-                            Dim newItemGuid As String = Guid.NewGuid.ToString
+                            Dim newItemGuid As String = System.Guid.NewGuid.ToString
                             ItemTranslatorInfo.AddTranslateIDToNewItemGuid(val, newItemGuid)
                             GuidToIDHT(val) = newItemGuid
                         ElseIf ItemTranslatorInfo Is Nothing OrElse Not ItemTranslatorInfo.ReplaceIDByGuid.ContainsKey(val) Then

@@ -405,12 +405,12 @@ Partial Public Class Portal
                                                     If Not co.Name = iResolveList(k) Then
                                                         If Not ConfigurationInfo.IsDBManagedColumn(co.Name) Then
                                                             Select Case co.DataType
-                                                                Case DataTypeEnum.STRING
+                                                                Case DataTypeEnum.tString
                                                                     SQL = SQL & "," & co.Name
                                                                     ParametersArray(ParameterPosition) = CType(oTable.GetValue(i, l), String)
                                                                     ParameterPosition += 1
                                                                     Params = Params & ",@" & CType(ParameterPosition, String)
-                                                                Case DataTypeEnum.BLOB
+                                                                Case DataTypeEnum.tByteArray
                                                                     SQL = SQL & "," & co.Name
                                                                     If CType(oTable.GetValue(i, l), String) = "" Then
                                                                         Params = Params + "," & "NULL"
@@ -418,10 +418,10 @@ Partial Public Class Portal
                                                                         Params = Params & ",'" & CType(oTable.GetValue(i, l), String) & "'"
                                                                     End If
 
-                                                                Case DataTypeEnum.INTEGER
+                                                                Case DataTypeEnum.tInteger
                                                                     SQL = SQL & "," & co.Name
                                                                     Params = Params & "," & CType(Math.Abs(CType(oTable.GetValue(i, l), Integer)), String)
-                                                                Case DataTypeEnum.IMAGE
+                                                                Case DataTypeEnum.tByteArray
                                                                     Dim ImageL As Byte() = CType(oTable.GetValue(i, l), Byte())
                                                                     SQL = SQL & "," & co.Name
                                                                     If ImageL Is Nothing Then
@@ -431,7 +431,7 @@ Partial Public Class Portal
                                                                         ParameterPosition += 1
                                                                         Params = Params & ",@" & CType(ParameterPosition, String)
                                                                     End If
-                                                                Case DataTypeEnum.ID, DataTypeEnum.PK
+                                                                Case DataTypeEnum.tLong, DataTypeEnum.tInteger
                                                                     'Lookup ID
                                                                     SQL = SQL & "," & co.Name
                                                                     Dim pl As Integer = Columns(l)
@@ -524,17 +524,17 @@ Partial Public Class Portal
                                                                 If Not ConfigurationInfo.IsDBManagedColumn(Co.Name) Then
                                                                     If Not DefaultColumns.ContainsKey(Co.Name) Then
                                                                         Select Case Co.DataType
-                                                                            Case DataTypeEnum.STRING
+                                                                            Case DataTypeEnum.tString
                                                                                 Parameters(UsedParameters) = CType(oTable.GetValue(i, l), String)
                                                                                 UsedParameters += 1
                                                                                 SQL = SQL & "," & Co.Name & "=@" & CType(UsedParameters, String)
-                                                                            Case DataTypeEnum.BLOB
+                                                                            Case DataTypeEnum.tByteArray
                                                                                 If CType(oTable.GetValue(i, l), String) = "" Then
                                                                                     SQL = SQL & "," & Co.Name & "=NULL"
                                                                                 Else
                                                                                     SQL = SQL & "," & Co.Name & "='" & CType(oTable.GetValue(i, l), String) & "'"
                                                                                 End If
-                                                                            Case DataTypeEnum.IMAGE
+                                                                            Case DataTypeEnum.tByteArray
                                                                                 Dim ImageL As Byte() = CType(oTable.GetValue(i, l), Byte())
                                                                                 If ImageL Is Nothing Then
                                                                                     SQL = SQL & "," & Co.Name & "=NULL"
@@ -543,7 +543,7 @@ Partial Public Class Portal
                                                                                     UsedParameters += 1
                                                                                     SQL = SQL & "," & Co.Name & "=@" & CType(UsedParameters, String)
                                                                                 End If
-                                                                            Case DataTypeEnum.INTEGER
+                                                                            Case DataTypeEnum.tInteger
                                                                                 SQL = SQL & "," & Co.Name & "=" & CType(Math.Abs(CType(oTable.GetValue(i, l), Integer)), String)
                                                                             Case Else
                                                                                 Dim Value As String = oTable.GetValueSQL(i, l, True)
@@ -573,9 +573,9 @@ Partial Public Class Portal
                                                 Try
                                                     Dim boiO As BusinessObjectInfo = ConfigurationInfo.BusinessObjectInfos(CType(ItemBOIDHT(CType(ItemID, Long)), Long))
                                                     If boiO.AllowServerEventsCreateUpdateDelete Then
-                                                        PostServerEvent(dbs, ServerEventEnum.BusinessObjectItemDeleted, CType(ItemID, Long), boiO.ID, User.ID, Int64.MaxValue, "", "")
+                                                        PostServerEvent(dbs, ServerEventEnum.DeleteEvent, CType(ItemID, Long), boiO.ID, User.ID, Int64.MaxValue, "", "")
                                                     Else
-                                                        PostLocalServerEvent(dbs, ServerEventEnum.BusinessObjectItemDeleted, CType(ItemID, Long), boiO.ID, User.ID, Int64.MaxValue, "", "")
+                                                        PostLocalServerEvent(dbs, ServerEventEnum.DeleteEvent, CType(ItemID, Long), boiO.ID, User.ID, Int64.MaxValue, "", "")
                                                     End If
                                                     WriteMutation(dbs, ItemID, boiO.ID)
                                                 Catch
@@ -583,9 +583,9 @@ Partial Public Class Portal
                                             End If
                                             boiN = ConfigurationInfo.BusinessObjectInfos(CType(ItemBOID, Long))
                                             If boiN.AllowServerEventsCreateUpdateDelete Then
-                                                PostServerEvent(dbs, ServerEventEnum.BusinessObjectItemCreated, CType(ItemID, Long), boiN.ID, User.ID, Int64.MaxValue, "", "")
+                                                PostServerEvent(dbs, ServerEventEnum.CreateEvent, CType(ItemID, Long), boiN.ID, User.ID, Int64.MaxValue, "", "")
                                             Else
-                                                PostLocalServerEvent(dbs, ServerEventEnum.BusinessObjectItemCreated, CType(ItemID, Long), boiN.ID, User.ID, Int64.MaxValue, "", "")
+                                                PostLocalServerEvent(dbs, ServerEventEnum.CreateEvent, CType(ItemID, Long), boiN.ID, User.ID, Int64.MaxValue, "", "")
                                             End If
                                             WriteMutation(dbs, ItemID, boiN.ID)
                                         End If
@@ -624,7 +624,7 @@ Partial Public Class Portal
                         Next i
                     End If
 
-                    ResolveStruct.Resolve(Me, dbs, ResolveL)
+                    BusinessObjects.ResolveStruct.Resolve(Me, dbs, ResolveL)
                 End If
             End If
         Catch ex As Exception

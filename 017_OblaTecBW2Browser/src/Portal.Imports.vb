@@ -188,20 +188,20 @@ Partial Public Class Portal
 						Dim Parameters As New Tools.Table
 						Parameters.SetStreamRowBytes(TmpBytes)
 						If Not Parameters.Columns("CurrentFileCreationDate") Then
-							Parameters.Columns.Add("CurrentFileCreationDate", DataTypeEnum.dtDATETIME)
+							Parameters.Columns.Add("CurrentFileCreationDate", DataTypeEnum.tDate)
 						End If
 						If Not Parameters.Columns("CurrentFileType") Then
-							Parameters.Columns.Add("CurrentFileType", DataTypeEnum.dtTEXT)
+							Parameters.Columns.Add("CurrentFileType", DataTypeEnum.tString)
 						End If
 						If Not Parameters.Columns("CurrentSolutionVersion") Then
-							Parameters.Columns.Add("CurrentSolutionVersion", DataTypeEnum.dtTEXT)
+							Parameters.Columns.Add("CurrentSolutionVersion", DataTypeEnum.tString)
 						End If
 						If Not Parameters.Columns("CurrentSolutionHashCode") Then
-							Parameters.Columns.Add("CurrentSolutionHashCode", DataTypeEnum.dtBINARY)
+							Parameters.Columns.Add("CurrentSolutionHashCode", DataTypeEnum.tByteArray)
 						Else
-							If Parameters.Columns.Column("CurrentSolutionHashCode").DataType = DataTypeEnum.dtTEXT Then
+							If Parameters.Columns.Column("CurrentSolutionHashCode").DataType = DataTypeEnum.tString Then
 								Parameters.Columns.Delete(Parameters.Columns.Column("CurrentSolutionHashCode"))
-								Parameters.Columns.Add("CurrentSolutionHashCode", DataTypeEnum.dtBINARY)
+								Parameters.Columns.Add("CurrentSolutionHashCode", DataTypeEnum.tByteArray)
 							End If
 						End If
 						Dim UploadFileTypes As Integer = CInt(Parameters.GetValue(0, "UploadFileType"))
@@ -216,7 +216,7 @@ Partial Public Class Portal
 						T1.SetStreamRowBytes(T_Streams.GetValue(I, "Stream_Stream2"))
 						T2.SetStreamRowBytes(T_Streams.GetValue(I, "Stream_Stream3"))
 						If Not T1.Columns("CurrentFileData") Then
-							T1.Columns.Add("CurrentFileData", DataTypeEnum.dtBINARY)
+							T1.Columns.Add("CurrentFileData", DataTypeEnum.tByteArray)
 						End If
 						If T1.RowCount = 0 Then
 							T1.Rows.Add(1)
@@ -234,7 +234,7 @@ Partial Public Class Portal
 						Dim Parameters As New Tools.Table
 						Parameters.SetStreamRowBytes(TmpBytes)
 						If Not Parameters.Columns("CurrentVersion") Then
-							Parameters.Columns.Add("CurrentVersion", DataTypeEnum.dtTEXT)
+							Parameters.Columns.Add("CurrentVersion", DataTypeEnum.tString)
 						End If
 						Parameters.SetValue(0, "CurrentVersion", Parameters.GetValue(0, "UploadVersion"))
 						T_Streams.SetValue(I, "Stream_Stream0", Parameters.GetStreamRowBytes)
@@ -283,7 +283,7 @@ Partial Public Class Portal
 				Try
 					I = 0
 					Do Until I > FileAssemblies.Count - 1
-						Dim AssemblyFileName As String = "import_" & Guid.NewGuid.ToString & ".dll"
+						Dim AssemblyFileName As String = "import_" & System.Guid.NewGuid.ToString & ".dll"
 						AssemblyFileName = Application.StartupPath & "\" & "Imports\Assemblies" & "\" & AssemblyFileName
 						FileTools.AssertPathExists(AssemblyFileName, True)
 						Dim FileData As Byte()
@@ -538,13 +538,13 @@ Partial Public Class Portal
 						sc.AddSQL("INSERT INTO [" & CStr(BOC.Value) & "] ([{ResultSet.ID_COL.COLUMN_NAME}],[{ResultSet.BOID_COL.COLUMN_NAME}]) SELECT Item_ID, Item_BOID FROM tbw2Items WHERE Item_BOID=" & CStr(BOC.Key) & " AND NOT EXISTS (SELECT * FROM [" & CStr(BOC.Value) & "] WHERE [{ResultSet.ID_COL.COLUMN_NAME}]=Item_ID)")
 						' Check current number of entries in table
 						sc.AddSelectIgnoreException("testBO_" & CStr(BOC.Key), "SELECT count(*) AS cnt FROM [" & CStr(BOC.Value) & "] WHERE [{ResultSet.BOID_COL.COLUMN_NAME}]=" & CStr(BOC.Key))
-						sc.AddIf(DBCondition.eSomeRecordsExist, "[{ResultSet.testBO_" & CStr(BOC.Key) & ".cnt}]=0")
+						sc.AddIf(DBCondition.NonEmpty, "[{ResultSet.testBO_" & CStr(BOC.Key) & ".cnt}]=0")
 						sc.AddMark("Trying to fill table " & CStr(BOC.Value) & " with items for Item_BOID=" & CStr(BOC.Key))
 						sc.AddSQL("INSERT INTO [" & CStr(BOC.Value) & "] ([{ResultSet.ID_COL.COLUMN_NAME}],[{ResultSet.BOID_COL.COLUMN_NAME}]) SELECT Item_ID, Item_BOID FROM tbw2Items WHERE Item_BOID=" & CStr(BOC.Key))
 						sc.AddElse()
 						sc.AddSQL("DELETE FROM [" & CStr(BOC.Value) & "] WHERE [{ResultSet.BOID_COL.COLUMN_NAME}]=" & CStr(BOC.Key) & " AND NOT EXISTS (SELECT * FROM tbw2Items WHERE [{ResultSet.ID_COL.COLUMN_NAME}]=Item_ID AND Item_BOID=" & CStr(BOC.Key) & ")")
 						sc.AddMark("Table " & CStr(BOC.Value) & " was not empty and number of entries differs from tbw2Items for Item_BOID=" & CStr(BOC.Key))
-						sc.AddCheck(CheckType.eIntegrityCheck, "[{ResultSet.testBOI_" & CStr(BOC.Key) & ".cnt}]=[{ResultSet.testBO_" & CStr(BOC.Key) & ".cnt}]")
+						sc.AddCheck(CheckType.NonEmpty, "[{ResultSet.testBOI_" & CStr(BOC.Key) & ".cnt}]=[{ResultSet.testBO_" & CStr(BOC.Key) & ".cnt}]")
 						sc.AddEndIf()
 					Next
 				End If

@@ -203,7 +203,8 @@ Partial Public Class Portal
 
     Public Shared ReadOnly Property CurrentInstance() As Portal
         Get
-            Return OblaTec.BW2Browser.Application.ms_Instance.Portal
+            ' Nothing while no application runs (e.g. a table read by a tool).
+            Return OblaTec.BW2Browser.Application.ms_Instance?.Portal
         End Get
     End Property
 

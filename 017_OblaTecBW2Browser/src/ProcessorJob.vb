@@ -39,7 +39,7 @@ Public Class ProcessorJob
             dbs.AddSelect("pjc", "SELECT ProcessorJobCommand_ID, ProcessorJobCommand_BOID FROM terpProcessorJobsCommands WHERE ProcessorJobCommand_ProcessorJob_ID=" & Me.ID)
             dbs.AddSQL("UPDATE terpProcessorJobsCommands SET ProcessorJobCommand_BusinessSolution_Guid=" & newbs & " WHERE ProcessorJobCommand_ID=" & "[{ForEach.ResultSet.pjc.ProcessorJobCommand_ID}]")
             Portal.WriteForEachMutation(dbs, "[{ForEach.ResultSet.pjc.ProcessorJobCommand_ID}]", Portal.GetItemIDbyGUID("e71a1675-1e86-4c02-b437-745a6e69004f"))
-            Portal.PostServerEvent(dbs, ServerEventEnum.AUTO, "[{ForEach.ResultSet.pjc.ProcessorJobCommand_ID}]", "[{ForEachOther.ProcessorJobCommand_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.pjc.ProcessorJobCommand_ID}]", "[{ForEachOther.ProcessorJobCommand_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
 
         End If
 

@@ -308,7 +308,7 @@ Public Class SolutionImportWizard
       Dim script = Portal.Application.CreateDBScript
       script.AddBeginTransaction()
       script.AddCommitAllTransactionsOnExecute()
-      Portal.PostServerEvent(script, BW2Global.ServerEventEnum.SessionsClose, Long.MaxValue, Long.MaxValue, Portal.User.ID, Long.MaxValue, "Solution upgrade", "")
+      Portal.PostServerEvent(script, BW2Global.ServerEventEnum.ShuttingDownEvent_SaveAndClose, Long.MaxValue, Long.MaxValue, Portal.User.ID, Long.MaxValue, "Solution upgrade", "")
       ' Single quotes in the GUID are doubled for the SQL literal. Locks of this session and locks
       ' marked SurviveSessionClose are kept.
       script.AddSQL("DELETE FROM tbw2ItemsLocks WHERE ItemLock_SurviveSessionClose = 0 AND ItemLock_Session_Guid<>'" & Replace(Convert.ToString(Portal.SessionGuid), "'", "''") & "'")

@@ -26,8 +26,8 @@ Public Class Startup
         ContainerFactory.Register(Of Controls.Toolbars.ToolbarBuilder)()
         ContainerFactory.Register(Of Controls.Toolbars.IToolbarBuilder)(
             Function(ByVal context As IContainerContext) As Controls.Toolbars.IToolbarBuilder
-                If context.IsRegistered(Of Controls.Toolbars.ICustomToolbarBuilder)() Then
-                    Return context.GetItem(Of Controls.Toolbars.ICustomToolbarBuilder)
+                If context.IsRegistered(Of BW2Browser.Controls.Toolbars.ICustomToolbarBuilder)() Then
+                    Return context.GetItem(Of BW2Browser.Controls.Toolbars.ICustomToolbarBuilder)
                 Else
                     Return context.GetItem(Of Controls.Toolbars.ToolbarBuilder)()
                 End If
@@ -40,7 +40,7 @@ Public Class Startup
 
         ' The Portal is fetched when the factory runs and must be registered by then.
         ContainerFactory.RegisterInstance(Of ITranslationService)(
-            Function(ByVal x) New TranslationService(ContainerFactory.GetItem(Of BW2Global.Portal)()))
+            Function(ByVal x) New TranslationService(ContainerFactory.GetItem(Of BW2Browser.Portal)()))
 
     End Sub
 

@@ -408,7 +408,7 @@ Public Class TranslationCache
         Return Me.m_Count - 1
     End Function
 
-    Public Function ContainsTranslation(ByVal Key As String, ByVal BusinessSolutionGUID As String) As Boolean
+    Public Function ContainsTranslation(ByVal Key As String, Optional ByVal BusinessSolutionGUID As String = "") As Boolean
 
         If Key Is Nothing Then Return False
         Return Me.GetFieldTranslationIndex(Key.ToLower(CultureInfo.InvariantCulture), BusinessSolutionGUID) >= 0
@@ -501,7 +501,7 @@ Public Class TranslationCache
     ''' <summary>
     ''' Returns NO_TRANSLATION_FOUND when translation is not found
     ''' </summary>
-    Public Function GetFieldCurrentCaption(ByVal Key As String, ByVal BusinessSolutionGUID As String) As String
+    Public Function GetFieldCurrentCaption(ByVal Key As String, Optional ByVal BusinessSolutionGUID As String = "") As String
         Dim i As Integer = Me.GetFieldTranslationIndex(Key.ToLower(CultureInfo.InvariantCulture), BusinessSolutionGUID)
         If Not i = -1 Then
             Return Me.m_Items(i).m_TempCurrentCaption
@@ -510,7 +510,7 @@ Public Class TranslationCache
         End If
     End Function
 
-    Friend Function GetFieldCurrentCaptionOrKey(ByVal Key As String, ByVal BusinessSolutionGUID As String) As String
+    Friend Function GetFieldCurrentCaptionOrKey(ByVal Key As String, Optional ByVal BusinessSolutionGUID As String = "") As String
         Key = Key.ToLower(CultureInfo.InvariantCulture)
         Dim i As Integer = Me.GetFieldTranslationIndex(Key, BusinessSolutionGUID)
         If Not i = -1 Then
@@ -580,7 +580,7 @@ Public Class TranslationCache
             ' One two-digit number per language, so languages 1 and 7 give "0107.tcache" under
             ' the user's Cache folder.
             For i As Integer = 0 To m_Portal.User.LanguagesCount - 1
-                s &= Format(m_Portal.User.Language(i), "00")
+                s &= Format(m_Portal.User.m_Languages(i), "00")
             Next
             Return m_Portal.UserPath & "Cache\" & s & ".tcache"
         End Get

@@ -33,6 +33,21 @@ Public Class BW2Exception
     ''' </summary>
     Public Shared Property Debug As Boolean
 
+    Private m_TranslationItems As New Hashtable(StringComparer.InvariantCultureIgnoreCase)
+
+    ''' <summary>
+    ''' Values by name that the translated message text inserts in its placeholders; Nothing for a
+    ''' name that was not set.
+    ''' </summary>
+    Public Property TranslationItem(ByVal Key As String) As Object
+        Get
+            Return m_TranslationItems(Key)
+        End Get
+        Set(ByVal value As Object)
+            m_TranslationItems(Key) = value
+        End Set
+    End Property
+
     ''' <summary>
     ''' The title shown with the message; empty by default.
     ''' </summary>

@@ -24,10 +24,13 @@ Public Class PelriVexException
         MyBase.New(info, context)
     End Sub
 
-    Public ReadOnly Property Mark() As Object
+    Public Property Mark() As Object
         Get
             Return m_mark
         End Get
+        Set(ByVal value As Object)
+            m_mark = value
+        End Set
     End Property
 
     Public Property SqlErrorCode() As Integer

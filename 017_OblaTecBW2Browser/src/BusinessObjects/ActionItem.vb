@@ -35,10 +35,10 @@ Namespace BusinessObjects
                 Dim Types As ListItems
                 With Properties
                     .Add("Key", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
-                    .Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.key)
-                    .Add("ToolTipTextKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.key)
-                    .Add("ActionTextKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.key)
-                    .Add("PictureID", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.PictureID)
+                    .Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctCaptionKey)
+                    .Add("ToolTipTextKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctCaptionKey)
+                    .Add("ActionTextKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctCaptionKey)
+                    .Add("PictureID", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctPictureName)
 
                     .Add("Type", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                     Types = New ListItems(True)
@@ -166,7 +166,7 @@ Namespace BusinessObjects
                 m_tb.SetValue(m_tb.CurrentRowIndex, "Parameters", Params)
                 If ActionType = ActionType.CreateItem Then
                     Dim tmpTb As New Table
-                    tmpTb.Columns.Add("BusinessObjectGuid", BW2Global.DataTypeEnum.tGUID)
+                    tmpTb.Columns.Add("BusinessObjectGuid", BW2Global.DataTypeEnum.tUniqueID)
                     tmpTb.Columns.Add("Name", BW2Global.DataTypeEnum.tString)
                     tmpTb.Columns.Add("Value", BW2Global.DataTypeEnum.tString)
 
@@ -181,7 +181,7 @@ Namespace BusinessObjects
                     ' Columns(name) is used as an existence test. Columns are added on demand so
                     ' that tables stored before a column existed can still be written.
                     If Not m_tb.Columns("TableDefaultValues") Then
-                        m_tb.Columns.Add("TableDefaultValues", BW2Global.DataTypeEnum.tBinary)
+                        m_tb.Columns.Add("TableDefaultValues", BW2Global.DataTypeEnum.tByteArray)
                     End If
                     ' The defaults are always written for a create action, even when empty. Only
                     ' rows with a non-empty value are kept.
@@ -208,7 +208,7 @@ Namespace BusinessObjects
                     ' were.
                     If tmpTb.RowCount > 0 Then
                         If Not m_tb.Columns("TablePropertyValues") Then
-                            m_tb.Columns.Add("TablePropertyValues", BW2Global.DataTypeEnum.tBinary)
+                            m_tb.Columns.Add("TablePropertyValues", BW2Global.DataTypeEnum.tByteArray)
                         End If
                         m_tb.SetValue(m_tb.CurrentRowIndex, "TablePropertyValues", tmpTb.GetBytes)
                     End If
@@ -219,7 +219,7 @@ Namespace BusinessObjects
                 m_tb.SetValue(m_tb.CurrentRowIndex, "SecurityEnabled", CType(Properties("SecurityEnabled").Value, Boolean))
 
                 If Not m_tb.Columns("Roles") Then
-                    m_tb.Columns.Add("Roles", BW2Global.DataTypeEnum.tBinary)
+                    m_tb.Columns.Add("Roles", BW2Global.DataTypeEnum.tByteArray)
                 End If
                 ' An empty security table is stored as a zero-length array. The Table setter only
                 ' reloads Roles when the length is above zero, so the table then keeps the
@@ -343,7 +343,7 @@ Namespace BusinessObjects
             ' The restriction editor is marked as SQL. The guard keeps layouts without this
             ' control working.
             Try
-                CType(Host("RichTextControlActionRestriction"), Controls.RichTextControl).ContainsSQL = True
+                Host("RichTextControlActionRestriction").ContainsSQL = True
             Catch
 
             End Try
@@ -576,7 +576,7 @@ Namespace BusinessObjects
                             ' The column is removed on load, so OnClose never writes it back
                             ' through GetBytes.
                             If m_tbSecurity.Columns("TranslatedRole_Guid2") Then
-                                m_tbSecurity.Columns.Delete(m_tbSecurity.Columns("TranslatedRole_Guid2"))
+                                m_tbSecurity.Columns.Delete(m_tbSecurity.Columns.Column("TranslatedRole_Guid2"))
                             End If
                         Catch
 
@@ -619,7 +619,7 @@ Namespace BusinessObjects
                             'Define the table
                             m_tbDefaults = New Table
                             With m_tbDefaults
-                                .Columns.Add("BusinessObjectGuid", BW2Global.DataTypeEnum.tGUID)
+                                .Columns.Add("BusinessObjectGuid", BW2Global.DataTypeEnum.tUniqueID)
                                 .Columns.Add("Name", BW2Global.DataTypeEnum.tString)
                                 .Columns.Add("Value", BW2Global.DataTypeEnum.tString)
                             End With
@@ -923,7 +923,7 @@ Namespace BusinessObjects
             End If
 
             Dim defaultTable = New Table()
-            defaultTable.Columns.Add("BusinessObjectGuid", DataTypeEnum.tGUID)
+            defaultTable.Columns.Add("BusinessObjectGuid", DataTypeEnum.tUniqueID)
             defaultTable.Columns.Add("Name", DataTypeEnum.tString)
             defaultTable.Columns.Add("Value", DataTypeEnum.tString)
 
@@ -1075,7 +1075,7 @@ Namespace BusinessObjects
         ''' Ticking Null clears the value, so a row never carries both a value and the Null flag.
         ''' </summary>
         Private Sub m_tbPropertyValues_Changed(RowIndex As Integer, ColIndex As Integer) Handles m_tbPropertyValues.Changed
-            If String.Equals(m_tbPropertyValues.Columns(ColIndex).Name, "null", StringComparison.InvariantCultureIgnoreCase) _
+            If String.Equals(m_tbPropertyValues.Columns.Column(ColIndex).Name, "null", StringComparison.InvariantCultureIgnoreCase) _
               AndAlso CBool(m_tbPropertyValues.GetValue(RowIndex, "Null")) Then
                 m_tbPropertyValues.SetValue(RowIndex, "Value", "")
             End If

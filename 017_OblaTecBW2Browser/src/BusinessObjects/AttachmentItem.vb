@@ -166,6 +166,11 @@ Namespace BusinessObjects
         ''' <param name="sourceItem">Parent Item</param>
         ''' <remarks></remarks>
         Sub SetAttachmentParent(ByVal sourceItem As IAttachmentParent)
+
+        ''' <summary>
+        ''' The business item behind this attachment.
+        ''' </summary>
+        ReadOnly Property BusinessItem As BusinessItem
     End Interface
 
 End Namespace

@@ -142,9 +142,9 @@ Namespace BusinessObjects
                 ' The business object setting decides between a server-wide event and a local-only
                 ' one.
                 If BOI.AllowServerEventsCreateUpdateDelete Then
-                    portal.PostServerEvent(dbs, ServerEventEnum.BusinessItemUpdated, parentID, BOI.ID, portal.User.ID)
+                    portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, parentID, BOI.ID, portal.User.ID)
                 Else
-                    portal.PostLocalServerEvent(dbs, ServerEventEnum.BusinessItemUpdated, parentID, BOI.ID, portal.User.ID)
+                    portal.PostLocalServerEvent(dbs, ServerEventEnum.UpdateEvent, parentID, BOI.ID, portal.User.ID)
                 End If
             End If
         End Sub
@@ -189,7 +189,7 @@ Namespace BusinessObjects
         Public MustOverride Function OnGetAttachedItemsSQL(ByVal itemID As Long, ByVal BOI As BusinessObjectInfo) As String Implements AttachmentManager.OnGetAttachedItemsSQL
         Public MustOverride Sub OnSetAttachedItem(ByRef attachment As BusinessItem.AttachmentStruct, ByVal t As Table, ByVal index As Integer) Implements AttachmentManager.OnSetAttachedItem
         Public MustOverride Function GetAttachment(ByVal AttachmentOf_Item_ID As Long, Optional filename As String = "") As AttachmentItem Implements AttachmentManager.GetAttachment
-        Public MustOverride Sub CleanupCachedDocuments(policy As CleanupPolicy) Implements AttachmentManager.CleanupCachedDocuments
+        Public MustOverride Sub CleanupCachedDocuments(policy As AttachmentManager.CleanupPolicy) Implements AttachmentManager.CleanupCachedDocuments
     End Class
 
     ''' <summary>
@@ -239,7 +239,7 @@ Namespace BusinessObjects
 
         Public Event BusyStateChanged(ByVal ItemID As Long, ByVal isBusy As Boolean) Implements AttachmentManager.BusyStateChanged
 
-        Public Sub CleanupCachedDocuments(policy As CleanupPolicy) Implements AttachmentManager.CleanupCachedDocuments
+        Public Sub CleanupCachedDocuments(policy As AttachmentManager.CleanupPolicy) Implements AttachmentManager.CleanupCachedDocuments
             'do nothing
         End Sub
 

@@ -12,7 +12,7 @@ Namespace BusinessObjects
         Implements IAttachmentParent
 
         Private _BusinessItem As BusinessItem
-        Public ReadOnly Property BusinessItem() As BusinessItem
+        Public ReadOnly Property BusinessItem() As BusinessItem Implements IAttachmentParent.BusinessItem
             Get
                 Return _BusinessItem
             End Get

@@ -42,7 +42,7 @@ Public Class Attachments
 		m_Attachments = ht
 	End Sub
 
-	Public Shared Sub NotifyAttachmentDetached(ByVal Application As OblaTec.Bw2Browser.Application.Application, ByVal parentID As Long, ByVal attachmentID As Long)
+	Public Shared Sub NotifyAttachmentDetached(ByVal Application As OblaTec.BW2Browser.Application, ByVal parentID As Long, ByVal attachmentID As Long)
 		Dim bis() As BusinessItem = Application.BusinessItems().OpenBusinessItems(parentID)
 		For i As Integer = 0 To bis.GetUpperBound(0)
 			If bis(i).Attachments.RemoveInternal(attachmentID) Then

@@ -156,7 +156,7 @@ Namespace BusinessObjects
 			Hide()
 		End Sub
 
-		Public Sub SetBrowseGUID(ByVal GUID As String, ByVal SQLRestriction As String, ByVal ToFind As String, Optional ByVal TableRestriction As String = "")
+		Public Sub SetBrowseGUID(ByVal GUID As String, Optional ByVal SQLRestriction As String = "", Optional ByVal ToFind As String = "", Optional ByVal TableRestriction As String = "")
             ' Must run before layout. While m_BrowseInfo is Nothing, OnLayoutComplete builds no
             ' title, loads no settings and creates no layout item.
             m_BrowseInfo = Portal.ConfigurationInfo.GetBrowseInfo(GUID)

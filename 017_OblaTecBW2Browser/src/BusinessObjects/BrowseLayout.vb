@@ -17,7 +17,7 @@ Namespace BusinessObjects
     ''' one selectable row, it returns that row's ID to the parent BrowseItem without showing the
     ''' layout.
     ''' </summary>
-    Public Class BrowseLayoutItem
+    Partial Public Class BrowseLayoutItem
         Inherits BusinessItem
 
 
@@ -473,7 +473,7 @@ Namespace BusinessObjects
 
 
                 ' set the style of the host to "Single"
-                Me.Host.Style = Forms.Host.HostStyle.Single
+                Me.Host.Style = FormHostStyle.SingleBox
 
                 ' create the treegrid control
                 Dim aControlContainer As ControlContainer = Me.Host.GetContainer(0)
@@ -507,7 +507,7 @@ Namespace BusinessObjects
                         Dim liFields As List = DirectCast(Forms.FormHost.m_EditItem.CurrentItem.Host("ListFields"), List)
                         ' Dimension_Code is selected in the field list, then a Click on
                         ' ButtonAddFields is raised to add it as a column.
-                        liFields.AllListItems.GetItem("Dimension_Code").Selected = True
+                        liFields.abf.GetItem("Dimension_Code").Selected = True
 
                         newTreeGrid.EditControlEvent(Forms.FormHost.m_EditItem.CurrentItem, Forms.FormHost.m_EditItem.CurrentItem.Host("ButtonAddFields"), New ControlEventArg("Click"))
                         Exit For
@@ -567,7 +567,7 @@ Namespace BusinessObjects
 
         Protected Overrides Sub OnCreate()
             ' The search text property holds runtime content only.
-            Me.Properties.Add("Runtime_BrowseForExpression", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Runtime, 0)
+            Me.Properties.Add("Runtime_BrowseForExpression", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
 
@@ -614,7 +614,7 @@ Namespace BusinessObjects
 #Region " Create "
 
         Protected Overrides Sub OnCreate()
-            Me.Properties.Add("Button", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.Runtime, 0)
+            Me.Properties.Add("Button", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
 #End Region 'Create
@@ -645,7 +645,7 @@ Namespace BusinessObjects
         ''' </summary>
         Private Sub ClientControlEventHandler(ByVal sender As Forms.Control, ByVal e As Forms.ControlEventArg)
             If (TypeOf sender Is List) Then
-                If Not (DirectCast(sender, List).AllListItems.Type = ListItems.ListItemsType.MultiSelect) Then
+                If Not (DirectCast(sender, List).abf.Type = ListItems.ListItemsType.MultiSelect) Then
                     If (e.Name = "RowDoubleClick") Then
                         Me.Properties("Button").Value = 1
                         Me.Hide()
@@ -842,7 +842,7 @@ Namespace BusinessObjects
                 tb.Columns.Add("Checked", DataTypeEnum.tBoolean)
             End If
             If Not tb.Columns("Caption") Then
-                tb.Columns.Add("Caption", DataTypeEnum.tMemo)
+                tb.Columns.Add("Caption", DataTypeEnum.tString)
             End If
 
             ' Row keys are synthetic, and liKey is incremented before use, so the first row gets

@@ -21,25 +21,25 @@ Namespace BusinessObjects
 
         Private Sub Addtbw2ItemsProperties()
             Properties.Add("Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("Item_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("Item_BOID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("Item_LockedBy_Session_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("Item_Version", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("Item_CreationDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("Item_Creation_Session_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("Item_MutationDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("Item_Mutation_Session_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("Item_Mutations", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, _
-                           True, PropertyInfo.ContentType.PlainText, 0)
+                           True, PropertyInfo.ContentType.ctNormal, 0)
             Dim de As DictionaryEntry
             ' Marks every entry in Properties, not only the columns just added, as read-only, not
             ' added by code, and saved.
@@ -113,7 +113,7 @@ Namespace BusinessObjects
         ''' </summary>
         Friend Sub SaveAttachmentCopyAs(ByVal ID As Long, ByVal filename As String)
             Dim BOID As Long = Me.Attachments.GetItem(ID).BOID
-            Dim at As AttachmentItem = OpenItem(ID, BOID, OpenStyle.NoHistory)
+            Dim at As AttachmentItem = OpenItem(ID, BOID, OpenStyle.Normal)
             Try
                 Dim temp As String = at.GetDocumentCopy()
                 ' File.Move throws if the destination already exists, so an existing file is
@@ -507,9 +507,9 @@ Namespace BusinessObjects
 
                     dbs.AddSQL("INSERT INTO tbw2ItemsLocks ( ItemLock_InstanceGuid, ItemLock_Item_ID, ItemLock_Item_BOID, ItemLock_Session_Guid ) VALUES ( '" & m_ClassGUID & "', " & ID & ", " & BusinessObject.ID() & ", '" & Portal.m_SessionGuid & "' )")
                     If BusinessObject.AllowServerEventsLockUnlock Then
-                        Me.PostServerEvent(dbs, ServerEventEnum.LockItem, Portal.User.ID, Long.MaxValue, "")
+                        Me.PostServerEvent(dbs, ServerEventEnum.LockEvent, Portal.User.ID, Long.MaxValue, "")
                     Else
-                        Me.PostLocalServerEvent(dbs, ServerEventEnum.LockItem, Portal.User.ID, Long.MaxValue, "")
+                        Me.PostLocalServerEvent(dbs, ServerEventEnum.LockEvent, Portal.User.ID, Long.MaxValue, "")
                     End If
                     dbs.AddCommitAllTransactionsOnExecute()
                     dbs.AddElse()
@@ -542,7 +542,7 @@ Namespace BusinessObjects
                         ' value is also stored under "Original." plus the column name.
                         For i = 0 To .Count - 1
                             Dim oval As Object = LockedByTable.GetValue(0, i)
-                            If .Column(i).DataType = DataTypeEnum.tID OrElse .Column(i).DataType = DataTypeEnum.tInteger Then
+                            If .Column(i).DataType = DataTypeEnum.tLong OrElse .Column(i).DataType = DataTypeEnum.tInteger Then
                                 If Portal.Cache.CacheExists(CLng(oval)) Then
                                     lockedBy.Add(.Column(i).Name, Portal.Cache.GetItemTextMedium(CLng(oval)))
                                 End If
@@ -593,7 +593,7 @@ Namespace BusinessObjects
             End Get
         End Property
 
-        Public Property [ReadOnly]() As Boolean
+        Public Property [ReadOnly]() As Boolean Implements IControlDataProvider.ReadOnly
             Get
                 ' The checks run in precedence order. m_RealReadOnly pins the item read-only, and
                 ' a lock held by another session or an invalid definition also forces it, whatever
@@ -696,7 +696,7 @@ Namespace BusinessObjects
             End If
         End Sub
 
-        Public ReadOnly Property IsClosed() As Boolean
+        Public ReadOnly Property IsClosed() As Boolean Implements IControlDataProvider.IsClosed
             Get
                 Return m_ClassGUID = "" OrElse m_App Is Nothing OrElse m_Closing
             End Get
@@ -737,9 +737,9 @@ Namespace BusinessObjects
             End If
             If sendLockedEvent Then
                 If BusinessObject.AllowServerEventsLockUnlock Then
-                    Me.PostServerEvent(dbs, ServerEventEnum.UnlockItem, Portal.User.ID, Long.MaxValue, "")
+                    Me.PostServerEvent(dbs, ServerEventEnum.UnlockEvent, Portal.User.ID, Long.MaxValue, "")
                 Else
-                    Me.PostLocalServerEvent(dbs, ServerEventEnum.UnlockItem, Portal.User.ID, Long.MaxValue, "")
+                    Me.PostLocalServerEvent(dbs, ServerEventEnum.UnlockEvent, Portal.User.ID, Long.MaxValue, "")
                 End If
             End If
             If Me.Application.m_ItemsCreatedByAction.ContainsKey(Me) Then

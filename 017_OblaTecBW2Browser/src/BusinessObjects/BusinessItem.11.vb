@@ -15,7 +15,7 @@ Namespace BusinessObjects
         ''' Returns False when a modal item is open, OnClose cancels, the close script fails or Hide
         ''' throws. Returns True once the item is torn down or was already closed.
         ''' </summary>
-        Public Function Close() As Boolean
+        Public Function Close() As Boolean Implements IControlDataProvider.Close
             If Me.IsClosed Then Return True
 
             ' A LoginItem reports success without any teardown.
@@ -219,7 +219,7 @@ Namespace BusinessObjects
                 Dim ev As New BW2GlobalEvent(name, Me)
                 If args.Length Mod 2 = 1 Then Throw New ArgumentException("Argument count mismatch", "args")
                 For i = 0 To args.GetUpperBound(0) Step 2
-                    ev.Properties(CStr(args(i))) = args(i + 1)
+                    ev.CustomData(CStr(args(i))) = args(i + 1)
                 Next
                 ev.Raise()
             End If
@@ -446,9 +446,9 @@ Namespace BusinessObjects
                 ' stay.
                 DBScript.AddSQL("DELETE FROM tbw2ItemsLocks WHERE ItemLock_Item_ID=" & Me.ID & " AND ItemLock_Session_Guid='" & Me.Portal.SessionGuid & "'")
                 If Me.BusinessObject.AllowServerEventsLockUnlock Then
-                    Me.PostServerEvent(DBScript, ServerEventEnum.ReleaseLock, Me.Portal.User.ID, &H7FFFFFFFFFFFFFFFL, "")
+                    Me.PostServerEvent(DBScript, ServerEventEnum.UnlockEvent, Me.Portal.User.ID, &H7FFFFFFFFFFFFFFFL, "")
                 Else
-                    Me.PostLocalServerEvent(DBScript, ServerEventEnum.ReleaseLock, Me.Portal.User.ID, &H7FFFFFFFFFFFFFFFL, "")
+                    Me.PostLocalServerEvent(DBScript, ServerEventEnum.UnlockEvent, Me.Portal.User.ID, &H7FFFFFFFFFFFFFFFL, "")
                 End If
                 DBScript.Execute()
             End Using
@@ -640,7 +640,7 @@ Namespace BusinessObjects
 
             ' Dialog items report success without writing. Unlike the branch above, this path does
             ' not execute an additional script.
-            If Me.BusinessObject.Type = BusinessObjectTypeEnum.Dialog Then Return True
+            If Me.BusinessObject.Type = BusinessObjectInfo.ObjectType.Dialog Then Return True
 
             Dim App As Application = Me.Application
             App.Hourglass()

@@ -43,7 +43,7 @@ Namespace BusinessObjects
                 Dim depicounter As Integer
                 ' The lower-cased GUID prefixes every result-set name this save creates. Several
                 ' items saved into one script therefore do not collide.
-                Dim pts As Guid = Guid.NewGuid()
+                Dim pts As Guid = System.Guid.NewGuid()
                 Dim propsCacheGuid As String = pts.ToString.ToLower(CultureInfo.InvariantCulture)
                 ' VB array bounds are upper bounds, so both arrays hold Count + 1 entries.
                 Dim props(Me.Properties.Count) As UpdateStreamStatement
@@ -70,7 +70,7 @@ Namespace BusinessObjects
                 End If
                 ' Detail mutations are recorded only for existing items when tracking is above
                 ' VersionAll.
-                mv = Not cv AndAlso BusinessObject.TrackMutations > TrackMutationType.VersionAll
+                mv = Not cv AndAlso BusinessObject.TrackMutations > TrackMutationType.Version
 
                 Dim fi As String
                 ' fi is either the literal ID or a placeholder that is replaced by the new Item_ID
@@ -151,7 +151,7 @@ Namespace BusinessObjects
                             If p.HasChanged OrElse
                                p.ForceSave OrElse
                                (ID = 0 AndAlso p.m_DefaultSet) OrElse
-                               (ID = 0 AndAlso p.m_Info.m_AutoNumber <> PropertyInfo.AutoNumberType.None AndAlso p.m_Info.m_AutoNumberKey <> "") Then ' bor or stream properties have to be saved
+                               (ID = 0 AndAlso p.m_Info.m_AutoNumber <> PropertyInfo.AutoNumberType.No AndAlso p.m_Info.m_AutoNumberKey <> "") Then ' bor or stream properties have to be saved
 
                                 ' The format column of a binary-persisted text column is written
                                 ' together with its text column below, so it gets no entry of its
@@ -241,14 +241,14 @@ Namespace BusinessObjects
                                             Dim b As Byte() = Nothing
 
                                             ' try interpret RTF
-                                            If Tools.TextConverter.IsRtf(txt) Then
+                                            If BW2Browser.TextConverter.IsRtf(txt) Then
                                                 ' store as RTF
                                                 b = System.Text.Encoding.ASCII.GetBytes(txt)
                                                 fmt = "'rtf'"
 
                                             Else
                                                 ' try interpret HTML
-                                                If Tools.TextConverter.IsHtml(txt) Then
+                                                If BW2Browser.TextConverter.IsHtml(txt) Then
                                                     fmt = "'html'"
 
                                                 Else
@@ -541,7 +541,7 @@ Namespace BusinessObjects
                         dbs.IntegerItem("BW2ItemLockedGuid." & m_GUID) = 1
                         dbs.AddSQL("INSERT INTO tbw2ItemsLocks (ItemLock_InstanceGuid, ItemLock_Item_ID, ItemLock_Item_BOID, ItemLock_Session_Guid) VALUES " &
                                    "('" & m_ClassGUID & "', " & "[{ResultSet." & propsCacheGuid & "_Items.Item_ID}]," & bt & ",'" & pgs & "')")
-                        PostServerEvent(dbs, ServerEventEnum.ReserveBusinessItem, m_Portal.User.ID, Long.MaxValue, "")
+                        PostServerEvent(dbs, ServerEventEnum.LockEvent, m_Portal.User.ID, Long.MaxValue, "")
                     End If
                     m_Reserved = True
                 ElseIf Me.m_Reserved Then
@@ -555,9 +555,9 @@ Namespace BusinessObjects
                     dbs.AddSQL("INSERT INTO tbw2ItemsLocks (ItemLock_InstanceGuid, ItemLock_Item_ID, ItemLock_Item_BOID, ItemLock_Session_Guid) VALUES " &
                                "('" & m_ClassGUID & "'," & itid & "," & bt & ",'" & pgs & "')")
                     If BusinessObject.AllowServerEventsLockUnlock Then
-                        PostServerEvent(dbs, ServerEventEnum.ReserveBusinessItem, m_Portal.User.ID, Long.MaxValue, "")
+                        PostServerEvent(dbs, ServerEventEnum.LockEvent, m_Portal.User.ID, Long.MaxValue, "")
                     Else
-                        PostLocalServerEvent(dbs, ServerEventEnum.ReserveBusinessItem, m_Portal.User.ID, Long.MaxValue, "")
+                        PostLocalServerEvent(dbs, ServerEventEnum.LockEvent, m_Portal.User.ID, Long.MaxValue, "")
                     End If
                     m_Reserved = True
                 End If
@@ -623,13 +623,13 @@ Namespace BusinessObjects
                 If cv Then
                     mi = DBMutationType.Create
                 Else
-                    mi = DBMutationType.Update
+                    mi = DBMutationType.Change
                 End If
 
                 ' The _Mutations result set provides Mutation_ID and Mutation_DateTime. These are
                 ' used by the Item_Version and PortalInfo placeholders and read back after
                 ' execution.
-                If BusinessObject.TrackMutations > TrackMutationType.Ticket Then
+                If BusinessObject.TrackMutations > TrackMutationType.Mutation Then
                     dbs.AddMark("Update Mutations")
                     ' Converting True to Integer gives -1 in VB, and Math.Abs turns it into 1. The
                     ' CacheRelated column therefore gets 1 or 0.
@@ -692,7 +692,7 @@ Namespace BusinessObjects
                                     abl = New OblaTec.BW2Browser.Tools.Table
                                     abl.Rows.Add(1)
                                 End If
-                                abl.Columns.Add(tstring, DataTypeEnum.tBinary)
+                                abl.Columns.Add(tstring, DataTypeEnum.tByteArray)
                                 abl.SetValue(0, tstring, pr.OriginalValue)
 
                                 detailSqls &= ",MutationDetail_Text"
@@ -774,16 +774,16 @@ Namespace BusinessObjects
                 ' For a new item, strprop is set only when tracking is at VersionAll or above.
                 ' Otherwise it stays empty and no tbw2Items update is added.
                 If cv Then
-                    If BusinessObject.TrackMutations >= TrackMutationType.VersionAll Then
+                    If BusinessObject.TrackMutations >= TrackMutationType.Version Then
                         strprop = "UPDATE tbw2Items SET Item_Version = [{ResultSet." & propsCacheGuid & "_Mutations.Mutation_ID}]" &
                             " WHERE Item_ID = [{ResultSet." & propsCacheGuid & "_Items.Item_ID}]"
                     End If
                 Else
                     Select Case BusinessObject.TrackMutations
-                        Case TrackMutationType.None, TrackMutationType.Count
+                        Case TrackMutationType.None, TrackMutationType.Historize
                             strprop = "UPDATE tbw2Items SET Item_Mutations = Item_Mutations + 1, Item_MutationDate = GetDate()"
 
-                        Case TrackMutationType.Ticket
+                        Case TrackMutationType.Mutation
                             strprop = "UPDATE tbw2Items SET Item_MutationDate = GetDate(), Item_Mutation_Session_ID = " & sc & ", Item_Mutations = Item_Mutations + 1"
 
                         Case Else
@@ -864,7 +864,7 @@ Namespace BusinessObjects
                         For Each relatedItemID As Long In {prop.Value, prop.OriginalValue}.OfType(Of Long)()
                             If relatedItemID <> 0 Then
                                 ' Refresh related item when parents property changes
-                                Dim evi As New ServerEventInfo(ServerEventEnum.ItemUpdated, relatedItemID, m_Portal.GetItemBOID(relatedItemID), m_Portal.User.ID, Long.MaxValue, "", "")
+                                Dim evi As New ServerEventInfo(ServerEventEnum.UpdateEvent, relatedItemID, m_Portal.GetItemBOID(relatedItemID), m_Portal.User.ID, Long.MaxValue, "", "")
                                 evi.DataDictionary.Add("ChildItem", GUID) ' _1_ old implementation of refresh related used principal to pass the clientid that issued the call. It was changed.
                                 m_Portal.PostServerEvent(dbs, evi, ServerEventContext.TargetType.All)
                             End If
@@ -904,17 +904,17 @@ Namespace BusinessObjects
 
                 Dim se As ServerEventEnum
                 If BusinessObject.AllowServerEventsCreateUpdateDelete Then
-                    se = ServerEventEnum.ItemUpdated
+                    se = ServerEventEnum.UpdateEvent
                     If cv Then
-                        se = ServerEventEnum.ItemCreated
+                        se = ServerEventEnum.CreateEvent
                     End If
 
                     ' Post a Server update event
                     PostServerEvent(dbs, se, m_Portal.User.ID, Long.MaxValue, "")
                 Else
-                    se = ServerEventEnum.ItemUpdated
+                    se = ServerEventEnum.UpdateEvent
                     If cv Then
-                        se = ServerEventEnum.ItemCreated
+                        se = ServerEventEnum.CreateEvent
                     End If
 
                     ' Post a public local server update message
@@ -1023,7 +1023,7 @@ Namespace BusinessObjects
                 ' Update Version property in BusinessItem if tickets are saved
                 Dim lBOVersion As Long
                 Dim lMutationDate As DateTime
-                If BusinessObject.TrackMutations >= TrackMutationType.VersionAll Then
+                If BusinessObject.TrackMutations >= TrackMutationType.Version Then
                     lBOVersion = CType(results.GetValue(propsCacheGuid & "_Mutations"), Long)
                     Me.Properties("Item_Version").OverrideReadOnly(lBOVersion)
                     Me.Properties("Item_Version").m_Changed = False
@@ -1157,7 +1157,7 @@ Namespace BusinessObjects
                     ' Let the application see local (outself) changes as well
                     Dim sEvent As New ServerEvent
                     With sEvent
-                        .ServerEvent_Type_ID = ServerEventEnum.ItemUpdated
+                        .ServerEvent_Type_ID = ServerEventEnum.UpdateEvent
                         .ServerEvent_Item_ID = Me.ID
                         .ServerEvent_Item_BOID = BusinessObject.ID
                     End With

@@ -537,7 +537,7 @@ Namespace BusinessObjects
             Dim bp As BusinessProperty
             Dim bl As String
             For i = 0 To tbProps.Columns.Count - 1
-                pn = tbProps.Columns(i).Name
+                pn = tbProps.Columns.Column(i).Name
                 ' Only columns matching a non-managed property are copied; "item_" and "stream_"
                 ' columns are skipped in any letter case, so system and stream fields are never
                 ' filled from a table.
@@ -593,7 +593,7 @@ Namespace BusinessObjects
                             ' An ID column stored as text holds a GUID, not an ID. It is queued in
                             ' bpl/idl and resolved after the loop in one query. ID columns of any
                             ' other type pass their value through unchanged.
-                            If tbProps.Columns(i).DataType = OblaTec.BW2Global.DataTypeEnum.String Then
+                            If tbProps.Columns.Column(i).DataType = OblaTec.BW2Global.DataTypeEnum.tString Then
                                 Dim tv As String
                                 Try
                                     tv = CType(val, String)

@@ -112,7 +112,7 @@ Namespace BusinessObjects
             ' Parsing through Guid normalises the text and throws on a malformed value.
             BR.m_GUID = New Guid(NewItemGuid).ToString()
           Else
-            BR.m_GUID = Guid.NewGuid.ToString
+            BR.m_GUID = System.Guid.NewGuid.ToString
           End If
         End If
         BR.m_dbs = dbs
@@ -199,7 +199,7 @@ Namespace BusinessObjects
       End If
 
       ' Each creation gets a fresh instance GUID.
-      BR.m_ClassGUID = Guid.NewGuid.ToString
+      BR.m_ClassGUID = System.Guid.NewGuid.ToString
 
     End Sub
 
@@ -282,7 +282,7 @@ Namespace BusinessObjects
       ' On ajoute 10 secondes au timeout pour un open item (l'open item peut prendre beaucoup de temps.)
       dbs.Timeout += 10 * 1000
 
-      Dim classGUID As String = Guid.NewGuid.ToString
+      Dim classGUID As String = System.Guid.NewGuid.ToString
 
       Portal.User.SetActive(dbs)
 
@@ -294,7 +294,7 @@ Namespace BusinessObjects
       ' 1. Grab the item record 
       dbs.AddSelect("item", "SELECT * FROM tbw2Items WHERE Item_ID = " & itemId)
       ' Stops the script when the item ID belongs to a different business object than boi.
-      dbs.AddCheck(CheckType.CheckBOID, "[{ResultSet.item.Item_BOID}]=" & boi.ID)
+      dbs.AddCheck(CheckType.NonEmpty, "[{ResultSet.item.Item_BOID}]=" & boi.ID)
 
       ' 2. grab the item's lock information if it exists
       If (Not readOnly_) Then
@@ -302,7 +302,7 @@ Namespace BusinessObjects
         ' inserted lock row to this instance.
         sql = "SELECT * FROM tbw2ItemsLocks WHERE ItemLock_Item_ID = " & itemId & " AND ItemLock_InstanceGuid <> '" & classGUID & "'"
         dbs.AddSelect("lock", sql)
-        dbs.AddIf(DBCondition.RecordExist, "lock")
+        dbs.AddIf(DBCondition.NonEmpty, "lock")
         'grab information about who locked it
         dbs.AddSelect("lockedby", "SELECT * FROM tbw2Sessions WHERE Session_Guid = '[{ResultSet.lock.ItemLock_Session_Guid}]'")
         ' Only a write open or a pessimistic business object takes a lock. Other open styles on
@@ -314,9 +314,9 @@ Namespace BusinessObjects
           ' The lock notification goes through PostServerEvent only when the business object
           ' allows server lock events; otherwise it is posted locally.
           If (boi.AllowServerEventsLockUnlock) Then
-            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemLocked, itemId, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
+            m_Portal.PostServerEvent(dbs, ServerEventEnum.LockEvent, itemId, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
           Else
-            m_Portal.PostLocalServerEvent(dbs, ServerEventEnum.ItemLocked, itemId, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
+            m_Portal.PostLocalServerEvent(dbs, ServerEventEnum.LockEvent, itemId, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
           End If
         End If
         dbs.AddEndIf()
@@ -357,7 +357,7 @@ Namespace BusinessObjects
 
           Dim fieldSource As String = boi.m_UserStreamProps(i).DefSourceField
           Dim fieldDefinition As String = boi.m_UserStreamProps(i).ParentDefinitionField
-          Dim fieldStream As String = boi.m_UserStreamProps(i).StreamSourceField
+          Dim fieldStream As String = boi.m_UserStreamProps(i).ValueField
 
           Dim propID As String = itemId
           Try
@@ -452,7 +452,7 @@ Namespace BusinessObjects
           Dim tb As Table = rs.GetTable("lock")
           Dim cl As Columns = tb.Columns
           For iCol As Integer = 0 To cl.Count - 1
-            ht.Add(cl(iCol).Name, tb.GetValue(0, iCol))
+            ht.Add(cl.Column(iCol).Name, tb.GetValue(0, iCol))
           Next
           cl = Nothing
           tb = rs.GetTable("lockedby")
@@ -461,14 +461,14 @@ Namespace BusinessObjects
             Dim v As Object = tb.GetValue(0, iCol)
             ' For caption-list or untyped columns, the resolved caption goes under the column name
             ' when it is cached. The raw value always goes under "Original." plus the name.
-            If cl(iCol).DataType = DataTypeEnum.CaptionList OrElse CType(cl(iCol).DataType, Byte) = 0 Then
+            If cl.Column(iCol).DataType = DataTypeEnum.tInteger OrElse CType(cl.Column(iCol).DataType, Byte) = 0 Then
               'Resolve caption
               If Portal.Cache.CacheExists(CType(v, Long)) Then
                 Dim capt As String = Portal.Cache.GetItemTextMedium(CType(v, Long))
-                ht.Add(cl(iCol).Name, capt)
+                ht.Add(cl.Column(iCol).Name, capt)
               End If
             End If
-            ht.Add("Original." & cl(iCol).Name, v)
+            ht.Add("Original." & cl.Column(iCol).Name, v)
           Next
           cl = Nothing
           BR.m_ItemLockedBy_ht = ht
@@ -502,8 +502,8 @@ Namespace BusinessObjects
 
           If (tbl IsNot Nothing AndAlso tbl.RowCount > 0) Then
             For iProp = 0 To tbl.Columns.Count - 1
-              BR.m_Values(idx).Datatype = tbl.Columns(iProp).DataType
-              BR.m_Values(idx).Name = tbl.Columns(iProp).Name
+              BR.m_Values(idx).Datatype = tbl.Columns.Column(iProp).DataType
+              BR.m_Values(idx).Name = tbl.Columns.Column(iProp).Name
               BR.m_Values(idx).Value = tbl.GetValue(0, iProp)
               idx += 1
             Next

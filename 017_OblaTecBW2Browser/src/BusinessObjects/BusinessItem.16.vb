@@ -12,7 +12,7 @@ Imports System.Threading
 
 Namespace BusinessObjects
     Partial Public Class BusinessItem
-        Implements IDisposable, OblaTec.BW2Browser.Forms.IntelliSensePropertyProvider, OblaTec.BW2Browser.Forms.IProgressBarProvider, IControlDataProvider
+        Implements IDisposable, OblaTec.BW2Browser.Forms.IntelliSensePropertyProvider, IProgressBarProvider, IControlDataProvider
 
 #Region "Part16"
 
@@ -40,7 +40,7 @@ Namespace BusinessObjects
             ' Objects without a lock method always open as Normal. OpenForWrite therefore never
             ' throws for a missing write right or an existing lock on them, and never reserves the
             ' item.
-            If boi.LockMethod = BusinessObjectInfo.ItemLockMethod.None Then open_Style = OpenStyle.Normal
+            If boi.LockMethod = BusinessObjectInfo.ItemLockMethod.NoLocks Then open_Style = OpenStyle.Normal
 
 
             If open_Style = OpenStyle.OpenReadOnly Then readOnlyFlag = True
@@ -401,7 +401,7 @@ Namespace BusinessObjects
                     If Not bi.Properties.Exists(bp.Name) Then Continue For
 
                     'Only propertis NOT associated with another properties or are manual copies
-                    If bp.AddedByCode = True OrElse (bp.m_Info.m_SynchronizeWithProperty = "" AndAlso bp.m_Info.m_AutoNumber = AutoNumberType.None) Then
+                    If bp.AddedByCode = True OrElse (bp.m_Info.m_SynchronizeWithProperty = "" AndAlso bp.m_Info.m_AutoNumber = PropertyInfo.AutoNumberType.No) Then
                         '   OK
                     Else
                         Continue For
@@ -469,7 +469,7 @@ Namespace BusinessObjects
                 ' counts as no caption.
                 Cap = m_Portal.m_TranslationCache.GetFieldCurrentCaption(Key, GetAssignedBusinessSolutionGUID()) & ""
             End If
-            If Cap = Tools.TranslationCache.NO_TRANSLATION_FOUND Then Return False
+            If Cap = BW2Browser.TranslationCache.NO_TRANSLATION_FOUND Then Return False
             If Cap = "" Then Return False
             Return True
         End Function
@@ -510,7 +510,7 @@ Namespace BusinessObjects
 
             ' A missing translation returns the key itself, so callers always get a non-Nothing
             ' string for a non-empty key.
-            If Cap = Tools.TranslationCache.NO_TRANSLATION_FOUND Then
+            If Cap = BW2Browser.TranslationCache.NO_TRANSLATION_FOUND Then
                 Cap = Key
             ElseIf Cap Is Nothing Then
                 Cap = Key
@@ -525,12 +525,12 @@ Namespace BusinessObjects
 
             'First try key directly
             Dim Cap As String = m_Portal.m_TranslationCache.GetFieldCurrentCaption(Key, AssignedBusinessSolutionGUID)
-            If Cap = Tools.TranslationCache.NO_TRANSLATION_FOUND Then
+            If Cap = BW2Browser.TranslationCache.NO_TRANSLATION_FOUND Then
 
                 If Field = "" Then Field = Key
 
                 Cap = GetLanguageSpecificCaption(Field, Translation, TranslateFormat)
-                If Cap = Tools.TranslationCache.NO_TRANSLATION_FOUND Then
+                If Cap = BW2Browser.TranslationCache.NO_TRANSLATION_FOUND Then
                     Cap = Key
                 End If
             End If
@@ -588,7 +588,7 @@ Namespace BusinessObjects
 
             Cap = m_Portal.m_TranslationCache.GetFieldCurrentCaption(Field, AssignedBusinessSolutionGUID)
             ' If no translation is found, a readable caption is built from the field name itself.
-            If Cap = Tools.TranslationCache.NO_TRANSLATION_FOUND Then
+            If Cap = BW2Browser.TranslationCache.NO_TRANSLATION_FOUND Then
                 Cap = Field
                 If Not Field = "" Then
                     Cap = RemovePrefix(Field)
@@ -804,7 +804,7 @@ Namespace BusinessObjects
             Return Portal.GetSQLValue(ReplaceSQL(Statement, True, Nothing, False))
         End Function
 
-        Public Function GetSQLValues(ByVal ParamArray Statements As String()) As Object()
+        Public Function GetSQLValues(ByVal ParamArray Statements As String()) As Object() Implements IControlDataProvider.GetSQLValues
             ' An empty list is refused before any query is sent.
             If Statements.Length = 0 Then Throw New Exception("no statements available !")
 

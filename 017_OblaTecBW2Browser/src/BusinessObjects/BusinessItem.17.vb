@@ -222,7 +222,7 @@ Partial Public Class BusinessItem
 
   ''' <summary>Hiermit kann ein Bild angegeben werden, was zu diesem Fenster angezeigt wird.</summary>
   ''' <remarks>Bsp.: "Browse_Form" oder "BrowseTable" etc. Der Name muss in der App.Config als Image hinterlegt sein!</remarks>
-  Public Overridable Property PictureKey() As String
+  Public Overridable Property PictureKey() As String Implements IControlDataProvider.PictureKey
     Get
       ' The precedence is an explicit key, then the object's picture ID, then a default by type.
       ' Nothing is returned for all other types.

@@ -4,7 +4,6 @@ Imports OblaTec.BW2Browser.Dialogs
 Imports OblaTec.BW2Browser.Forms
 Imports TooltipComponent
 Imports Thread = System.Threading.Thread
-Imports ThreadStart = System.Threading.ThreadStart
 Imports TimeSpan = System.TimeSpan
 Imports OblaTec.BW2Browser.Database
 Imports OblaTec.BW2Browser.Tools
@@ -214,7 +213,7 @@ Namespace BusinessObjects
                 sf.Caption = GetCaptionByKey("RecommendedFilter")
                 sf.PictureKey = "filter_recommended"
                 sf.SQLRestriction = ValidationRuleRecommendedSQL
-                sf.FilterType = BW2Global.FilterType.Custom
+                sf.FilterType = BusinessObjects.FilterType.Custom
                 sf.ExtKey = "RecommendedFilter"
                 sf.TemporaryFilterWithoutHistory = True
 
@@ -246,14 +245,14 @@ Namespace BusinessObjects
             ' every call adds its serialized table, and only the last call writes the whole list
             ' to the clipboard.
             If ActionCallerInfo.IsFirst Then
-                ActionCallerInfo.Item("List") = New ArrayList()
+                ActionCallerInfo.CustomData("List") = New ArrayList()
             End If
-            DirectCast(ActionCallerInfo.Item("List"), ArrayList).Add(tb.GetBytes)
+            DirectCast(ActionCallerInfo.CustomData("List"), ArrayList).Add(tb.GetBytes)
 
 
             If ActionCallerInfo.IsLast Then
                 ' Passing True keeps the data on the clipboard after the application exits.
-                Windows.Forms.Clipboard.SetDataObject(New Windows.Forms.DataObject("CYRIVO/BusinessItemList", ActionCallerInfo.Item("List")), True)
+                Windows.Forms.Clipboard.SetDataObject(New Windows.Forms.DataObject("CYRIVO/BusinessItemList", ActionCallerInfo.CustomData("List")), True)
             End If
 
         End Sub
@@ -385,7 +384,7 @@ Namespace BusinessObjects
         ''' <summary>
         ''' Handle Mutationhistory with the generic mutationhistory BO (Per BO Basis)
         ''' </summary>
-        <OblaTec.BW2Browser.Tools.CallableAction(CallableActionMode.None)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub ShowMutationHistory()
             Dim bi_info As BusinessItem = CreateItem("fc31cc6e-dca4-4088-a5d1-d44518685022", False)
             ' The history item is bound to this item's ID before it is shown.
@@ -694,7 +693,7 @@ Namespace BusinessObjects
         End Property
 
 
-        Public ReadOnly Property IsNew As Boolean
+        Public ReadOnly Property IsNew As Boolean Implements IControlDataProvider.IsNew
             Get
                 ' An ID of 0 counts as new.
                 Return Me.ID = 0
@@ -705,7 +704,7 @@ Namespace BusinessObjects
         ''' <summary>
         '''  Update the Progressstatus
         ''' </summary>
-        Public Overridable Function SetupProgressBar(DefaultSize As Integer, Autosize As Boolean) As ProgressMenuItem Implements IProgressBarProvider.SetupProgressBar
+        Public Overridable Function SetupProgressBar(DefaultSize As Integer, Autosize As Boolean) As ProgressMenuItem
 
             ' Without a form host this returns Nothing. An existing bar is resized rather than
             ' added again.
@@ -912,7 +911,7 @@ Namespace BusinessObjects
 
 #End Region
 
-        Function CreateDropDownForm(controlName As String, dropDown As OblaTec.BW2Browser.Tools.DropDown) As OblaTec.BW2Browser.Tools.DropDownForm
+        Function CreateDropDownForm(controlName As String, dropDown As OblaTec.BW2Browser.Tools.DropDown) As OblaTec.BW2Browser.Tools.DropDownForm Implements IControlDataProvider.CreateDropDownForm
             Return New OblaTec.BW2Browser.Tools.DropDownForm(controlName, dropDown, Me, Me.Host.GetForm, Me)
         End Function
     End Class

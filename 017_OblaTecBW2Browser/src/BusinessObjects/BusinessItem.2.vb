@@ -116,7 +116,7 @@ Partial Public Class BusinessItem
     ''' <summary>
     ''' For a LoginItem no branch returns a value, so the result is the Boolean default, False.
     ''' </summary>
-    Public Function IconExists(Name As String) As Boolean
+    Public Function IconExists(Name As String) As Boolean Implements IControlDataProvider.IconExists
         If Not TypeOf Me Is LoginItem Then
             Return m_Portal.m_ImageCache.Exists(Name)
         End If
@@ -200,7 +200,7 @@ Partial Public Class BusinessItem
     Friend Sub MenusClickHandlerInvoked(ByVal sender As MenuItem, Button As MouseButtons)
         ' Host may be Nothing here. The action then runs through the IInteractive component.
         Host?.DeActivateChain()
-        Me.ExecuteAsInteractive(Of IInteractive)(Sub(i) i.ExecuteAction(sender, Button), Nothing)
+        Me.ExecuteAsInteractive(Of IInteractive)(Sub(i) Me.OnMenuItemClickInternal(sender, Button), Nothing)
     End Sub
 
     Private Sub ActionsMenuButtonMenuItemClicked(ByVal sender As MenuItem, ButtonClicked As MouseButtons)
@@ -270,7 +270,7 @@ Partial Public Class BusinessItem
 
     End Sub
 
-    Public Sub InvokeAction(ActionKey As String)
+    Public Sub InvokeAction(ActionKey As String) Implements IControlDataProvider.InvokeAction
         ' Actions are built on demand, so an action can be invoked before the menu was ever shown.
         If Not m_Menus.KeyExists("Actions") Then
             AddActions()
@@ -283,7 +283,7 @@ Partial Public Class BusinessItem
             Throw New BW2Exception("Unknown action: " & ActionKey & " on " & Me.BusinessObject.CurrentCaption)
         End If
 
-        m_Actions(ActionKey).Invoke(Nothing)
+        m_Actions(ActionKey).Invoke(CType(Nothing, Database.DBScript))
     End Sub
 
 

@@ -22,7 +22,7 @@ Partial Public Class BusinessItem
         Using fbd = New FolderBrowserDialog()
           fbd.SelectedPath = folder.FullName
           ' A cancelled dialog returns before any item is opened.
-          If (fbd.ShowDialog() <> DialogResult.OK OrElse String.IsNullOrEmpty(fbd.SelectedPath)) Then Return
+          If (fbd.ShowDialog() <> System.Windows.Forms.DialogResult.OK OrElse String.IsNullOrEmpty(fbd.SelectedPath)) Then Return
           FolderName = fbd.SelectedPath
         End Using
         For i As Integer = 0 To ActionMenuItem.ActionCallerInfo.RelatedItemIDRange.Length - 1
@@ -72,7 +72,7 @@ Partial Public Class BusinessItem
         bs.Properties("BusinessObjectSetting_Item_Guid").Value = ItemGuid
         bs.Properties("BusinessObjectSetting_Overridden").Value = True
         bs.SaveAndCloseToDBScript(db, False)
-        boi.Portal.PostServerEvent(db, BW2Global.ServerEventEnum.OverrideObject, ItemID, boi.ID, boi.Portal.User.ID, Long.MaxValue, "", "")
+        boi.Portal.PostServerEvent(db, BW2Global.ServerEventEnum.UpdateEvent, ItemID, boi.ID, boi.Portal.User.ID, Long.MaxValue, "", "")
         db.Execute()
         ' Updates the calling grid in place so the override shows without reloading. This only
         ' happens when the grid has an ID column and the override column check passes.
@@ -101,7 +101,7 @@ Partial Public Class BusinessItem
         layout.Save()
         layout.Show()
       Else
-        boi.Portal.OpenItem(lid, OpenStyle.EditObject, Nothing).Show()
+        boi.Portal.OpenItem(lid, OpenStyle.OpenForWrite, Nothing).Show()
       End If
     ElseIf ActionMenuItem.Key = "BW2_ExportWebLayoutToClipboard" Then
       Dim LayoutXML As String = ExportLayoutToXML(ActionMenuItem, ItemID, boi)
@@ -134,7 +134,7 @@ Partial Public Class BusinessItem
         ' user.
         If (row Is Nothing = False AndAlso row.Length > 0 AndAlso Not CBool(row(1))) Then
           Dim LayoutXML As String = ExportLayoutToXML(ActionMenuItem, ItemID, boi)
-          Dim layout As BusinessItem = boi.Portal.OpenItem(lid, OpenStyle.EditObject, Nothing)
+          Dim layout As BusinessItem = boi.Portal.OpenItem(lid, OpenStyle.OpenForWrite, Nothing)
           layout.Properties("Layout_Layout").Value = LayoutXML
           layout.SaveAndClose()
         End If
@@ -156,7 +156,7 @@ Partial Public Class BusinessItem
       Else
         If (row Is Nothing = False AndAlso row.Length > 0 AndAlso Not CBool(row(1))) Then
           Dim BrowseLayoutXML As String = ExportBrowseLayoutToXML(ActionMenuItem, ItemID, boi)
-          Dim layout As BusinessItem = boi.Portal.OpenItem(lid, OpenStyle.EditObject, Nothing)
+          Dim layout As BusinessItem = boi.Portal.OpenItem(lid, OpenStyle.OpenForWrite, Nothing)
           layout.Properties("Layout_BrowseLayout").Value = BrowseLayoutXML
           layout.SaveAndClose()
         End If
@@ -220,7 +220,7 @@ Partial Public Class BusinessItem
             If ti.ID <> 0 Then
               Try
                 ' Copy Translation-Item to new Solution
-                Dim i As BusinessItem = OpenItem(ti.ID, OpenStyle.ViewObject, Nothing)
+                Dim i As BusinessItem = OpenItem(ti.ID, OpenStyle.OpenReadOnly, boi:=Nothing)
                 ht.Clear()
                 ht("Translation_BusinessSolution_Guid") = ActionMenuItem.ActionCallerInfo("SolutionGuid")
                 ht("Translation_Code") = "BusinessObject_" & CopyItemGUID
@@ -248,7 +248,7 @@ Partial Public Class BusinessItem
   '''<summary> This method is invoked, if Setting a Property through a DynamicAction. It has to be overidden, if the property may be changed and the changes are made in the Body-Function
   '''</summary>
   Public Overridable Function OnInvokeActionSetPropertyValue(ByVal propName As String,
-                                                             value As Object) As Boolean
+                                                             value As Object) As Boolean Implements IControlDataProvider.OnInvokeActionSetPropertyValue
     ' Read-only properties are left unchanged and the function reports False.
     If Properties(propName).ReadOnly = False Then
       Properties(propName).Value = value
@@ -262,7 +262,7 @@ Partial Public Class BusinessItem
   '''</summary>
   Public Function TryGetValueForSetPropertyValueAction(ByVal propName As String,
                                                        ByRef value As Object,
-                                                       ByVal existRestriction As Boolean) As Boolean
+                                                       ByVal existRestriction As Boolean) As Boolean Implements IControlDataProvider.TryGetValueForSetPropertyValueAction
     Dim bp As BusinessProperty = Properties(propName)
     Dim ValueValidationRuleSQL As String = ""
     If existRestriction Then
@@ -432,7 +432,7 @@ Partial Public Class BusinessItem
     Else
       If (row Is Nothing = False AndAlso row.Length > 0 AndAlso Not CBool(row(1))) Then
         Dim LayoutXML As String = ExportLayoutToXML(Nothing, boid, bo)
-        Dim layout As BusinessItem = bo.Portal.OpenItem(layoutid, OpenStyle.EditObject, Nothing)
+        Dim layout As BusinessItem = bo.Portal.OpenItem(layoutid, OpenStyle.OpenForWrite, Nothing)
         layout.Properties("Layout_Layout").Value = LayoutXML
         layout.SaveAndClose()
       End If
@@ -453,7 +453,7 @@ Partial Public Class BusinessItem
       layout.Save()
       layout.Show()
     Else
-      bo.Portal.OpenItem(layoutid, OpenStyle.EditObject, Nothing).Show()
+      bo.Portal.OpenItem(layoutid, OpenStyle.OpenForWrite, Nothing).Show()
     End If
   End Sub
 

@@ -30,7 +30,7 @@ Namespace BusinessObjects
         ''' This does nothing while a host already exists, so a second call on a shown item neither
         ''' creates a new form nor takes a new lease.
         ''' </summary>
-        Public Sub Show(ByVal shownAction As Action(Of Object))
+        Public Overloads Sub Show(ByVal shownAction As Action(Of Object))
             If m_Host Is Nothing Then
                 AssertLeaseObject()
                 Dim fx As BW2Form = New BW2Form(Me)
@@ -143,7 +143,7 @@ Namespace BusinessObjects
         ''' <summary>
         ''' Cache la forme
         ''' </summary>
-        Public Sub Hide()
+        Public Sub Hide() Implements IControlDataProvider.Hide
             If m_Host IsNot Nothing Then
                 ' m_Hiding stays True only while the form hides and VisibleChanged listeners run,
                 ' so handlers can tell a hide in progress from other events.
@@ -209,7 +209,7 @@ Namespace BusinessObjects
         End Property
 
         <CLSCompliant(False)>
-        Public ReadOnly Property UniqueId() As ItemUniqueId
+        Public ReadOnly Property UniqueId() As ItemUniqueId Implements IControlDataProvider.UniqueId
             Get
                 If m_UniqueId.HasValue Then
                     Return m_UniqueId.Value
@@ -281,11 +281,11 @@ Namespace BusinessObjects
                 keptProps = New BusinessProperties(m_Portal, Me)
                 If m_Properties.Exists("ReturnValue") Then
                     Dim returnProp As BusinessProperty = m_Properties("ReturnValue")
-                    keptProps.Add(returnProp.Name, returnProp.DataType, True, Infos.PropertyInfo.ContentType.None, 0).OverrideReadOnly(returnProp.Value)
+                    keptProps.Add(returnProp.Name, returnProp.DataType, True, Infos.PropertyInfo.ContentType.ctNormal, 0).OverrideReadOnly(returnProp.Value)
                 End If
                 If m_Properties.Exists("Button") Then
                     Dim buttonProp As BusinessProperty = m_Properties("Button")
-                    keptProps.Add(buttonProp.Name, buttonProp.DataType, True, Infos.PropertyInfo.ContentType.None, 0).OverrideReadOnly(buttonProp.Value)
+                    keptProps.Add(buttonProp.Name, buttonProp.DataType, True, Infos.PropertyInfo.ContentType.ctNormal, 0).OverrideReadOnly(buttonProp.Value)
                 End If
             End If
             m_ClassGUID = ""
@@ -578,7 +578,7 @@ Namespace BusinessObjects
                         ' Values named sql_ that the definition lacks are added as read-only
                         ' properties, so a request can carry extra values.
                         If BIRequest.m_Values(i).Name.StartsWith("sql_", StringComparison.InvariantCultureIgnoreCase) AndAlso Not m_Properties.Exists(BIRequest.m_Values(i).Name) Then
-                            m_Properties.Add(BIRequest.m_Values(i).Name, BusinessProperties.GetPropertyDatatype(BIRequest.m_Values(i).Datatype), True, Infos.PropertyInfo.ContentType.None, 0)
+                            m_Properties.Add(BIRequest.m_Values(i).Name, BusinessProperties.GetPropertyDatatype(BIRequest.m_Values(i).Datatype), True, Infos.PropertyInfo.ContentType.ctNormal, 0)
                         End If
                         ' Stream values fill only stream properties that are already registered.
                         ' An empty byte array leaves the stream as it was, and a value that is not

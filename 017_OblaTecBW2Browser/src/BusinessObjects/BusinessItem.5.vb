@@ -29,7 +29,7 @@ Namespace BusinessObjects
       End Set
     End Property
 
-    Private Event VisibleChanged As VisibleChangedEventHandler Implements IControlDataProvider.VisibleChanged
+    Friend Event VisibleChanged As VisibleChangedEventHandler
 
 #Region "ItemExtenders"
 
@@ -193,7 +193,7 @@ Namespace BusinessObjects
                 ' Keys ignore case, and Add throws on a repeated column name, which drops to the
                 ' plain ItemLocked caption.
                 ht.Add(.Column(i).Name, value)
-                If .Column(i).DataType = DataTypeEnum.tText OrElse .Column(i).DataType = DataTypeEnum.tStringW Then
+                If .Column(i).DataType = DataTypeEnum.tString OrElse .Column(i).DataType = DataTypeEnum.tString Then
                   If Portal.Cache.CacheExists(value) Then
                     CacheText = Portal.Cache.GetItemTextMedium(value)
                     ' For text columns that name a cache entry, the cached text replaces the raw
@@ -602,7 +602,7 @@ Namespace BusinessObjects
                 Continue For
               End If
 
-              Dim OldCaptionControlLayoutTag As String = c.LayoutTag(2)
+              Dim OldCaptionControlLayoutTag As String = c.Tag(2)
               Dim Old_PropertyName_or_CaptionKey As String = ""
 
               ' LayoutTag(2) holds "CaptionControl:<key>" once converted, or is empty before that;

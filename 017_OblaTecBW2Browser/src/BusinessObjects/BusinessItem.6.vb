@@ -21,7 +21,7 @@ Namespace BusinessObjects
         If Not IsClosed Then
           If Not (Host Is Nothing) OrElse Force Then
             If ioBI Is Nothing Then
-              ioBI = OpenItem(ID, OpenStyle.NoFill, BusinessObject)
+              ioBI = OpenItem(ID, OpenStyle.Normal, BusinessObject)
             End If
             Dim MyPRop As BusinessProperties
             MyPRop = ioBI.m_Properties

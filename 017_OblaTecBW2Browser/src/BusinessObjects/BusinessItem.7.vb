@@ -14,7 +14,7 @@ Namespace BusinessObjects
     Implements IProgressBarProvider
     Implements IControlDataProvider
 
-    Public Function ReplaceSQL(ByVal s1 As String, Optional ByVal SQLConform As Boolean = False, Optional ByVal FirstPlaceReplacements As IDictionary = Nothing, Optional ByVal UnresolvedAsException As Boolean = False) As String
+    Public Function ReplaceSQL(ByVal s1 As String, Optional ByVal SQLConform As Boolean = False, Optional ByVal FirstPlaceReplacements As IDictionary = Nothing, Optional ByVal UnresolvedAsException As Boolean = False) As String Implements IControlDataProvider.ReplaceSQL
       Dim StartID As Integer = 1
       Dim EndID As Integer = 1
       Dim TestMatchID As Integer = 0

@@ -169,7 +169,7 @@ Namespace BusinessObjects
                     Case "isread"
                         Return If(args.Length > 0 AndAlso args(0) <> "" AndAlso Portal(CLng(args(0))), "1", "")
                     Case "newguid"
-                        Dim newId As Guid = Guid.NewGuid
+                        Dim newId As Guid = System.Guid.NewGuid
                         ' The GUID is lower-cased; SQLConform wraps it in single quotes.
                         Dim result As String = newId.ToString.ToLower(CultureInfo.InvariantCulture)
                         If SQLConform Then

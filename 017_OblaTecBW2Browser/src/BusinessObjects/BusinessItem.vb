@@ -220,7 +220,7 @@ Namespace BusinessObjects
         ''' Each call gets a separate instance from the container and binds it to this item. Every
         ''' Ask or ShowInformation call works on its own interactive.
         ''' </summary>
-        Public Function GetInteractive(Of TInteractive As IInteractive)() As TInteractive
+        Public Function GetInteractive(Of TInteractive As IInteractive)() As TInteractive Implements IControlDataProvider.GetInteractive
             Dim result = Nortavex.ContainerFactory.GetItem(Of TInteractive)(Nothing)
             result.Init(Me)
             Return result
@@ -315,6 +315,13 @@ Namespace BusinessObjects
             }
 
             interactive.ShowInformation(info)
+        End Sub
+
+        ''' <summary>
+        ''' ShowInformation through the item's IInteractive component.
+        ''' </summary>
+        Public Sub ShowInformation(message As String, Optional title As String = "Prime", Optional isExclamation As Boolean = False, Optional replaceTable As System.Collections.IDictionary = Nothing)
+            ShowInformation(Of IInteractive)(message, title, isExclamation, replaceTable)
         End Sub
 
     End Class

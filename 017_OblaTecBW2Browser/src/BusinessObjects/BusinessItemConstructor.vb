@@ -198,21 +198,21 @@ Namespace BusinessObjects
         Name = br.ReadString()
         Datatype = CType(br.ReadByte(), DataTypeEnum)
         Select Case Datatype
-          Case DataTypeEnum.Long
+          Case DataTypeEnum.tLong
             Value = br.ReadInt64()
-          Case DataTypeEnum.Integer
+          Case DataTypeEnum.tInteger
             Value = br.ReadInt32()
-          Case DataTypeEnum.Short
+          Case DataTypeEnum.tShort
             Value = br.ReadInt16()
-          Case DataTypeEnum.Byte
+          Case DataTypeEnum.tByte
             Value = br.ReadByte()
-          Case DataTypeEnum.Boolean
+          Case DataTypeEnum.tBoolean
             Value = br.ReadBoolean()
-          Case DataTypeEnum.Decimal
+          Case DataTypeEnum.tDecimal
             Value = br.ReadDecimal()
-          Case DataTypeEnum.Double
+          Case DataTypeEnum.tDouble
             Value = br.ReadDouble()
-          Case DataTypeEnum.DateTime
+          Case DataTypeEnum.tDate
             Dim ticks As Long = br.ReadInt64()
             ' A negative tick count encodes "no date" and becomes Nothing.
             If ticks < 0 Then
@@ -220,9 +220,9 @@ Namespace BusinessObjects
             Else
               Value = New DateTime(ticks)
             End If
-          Case DataTypeEnum.String, DataTypeEnum.Text
+          Case DataTypeEnum.tString, DataTypeEnum.tString
             Value = br.ReadString()
-          Case DataTypeEnum.Binary
+          Case DataTypeEnum.tByteArray
             Dim length As Integer = br.ReadInt32()
             ' A length of zero or less reads no bytes and yields an empty array.
             If length > 0 Then

@@ -35,8 +35,8 @@ Namespace BusinessObjects
 				tbProperties.SetBytes(b)
 				' DBDefault and SynchronizeWithProperty are added to a stored table before
 				' CheckInvalid sees it. A new table gets them from AddTableFields.
-				If Not tbProperties.Columns("DBDefault") Then tbProperties.Columns.Add("DBDefault", DataTypeEnum.String)
-				If Not tbProperties.Columns("SynchronizeWithProperty") Then tbProperties.Columns.Add("SynchronizeWithProperty", DataTypeEnum.String)
+				If Not tbProperties.Columns("DBDefault") Then tbProperties.Columns.Add("DBDefault", DataTypeEnum.tString)
+				If Not tbProperties.Columns("SynchronizeWithProperty") Then tbProperties.Columns.Add("SynchronizeWithProperty", DataTypeEnum.tString)
 			End If
 
 			If tbProperties Is Nothing Then
@@ -52,35 +52,35 @@ Namespace BusinessObjects
 
             'Easy substitution has no content type
             'Before this moment we've got to change the run of the db upgrader
-            If Not m_tbProperties.Columns("ContentType") Then m_tbProperties.Columns.Add("ContentType", DataTypeEnum.Byte)
+            If Not m_tbProperties.Columns("ContentType") Then m_tbProperties.Columns.Add("ContentType", DataTypeEnum.tByte)
 
             'New property with the 3.9 version
-            If Not m_tbProperties.Columns("MaxLength") Then m_tbProperties.Columns.Add("MaxLength", DataTypeEnum.Byte)
+            If Not m_tbProperties.Columns("MaxLength") Then m_tbProperties.Columns.Add("MaxLength", DataTypeEnum.tByte)
 
             'New property with the 3.6 version
-            If Not m_tbProperties.Columns("AllowNull") Then m_tbProperties.Columns.Add("AllowNull", DataTypeEnum.Boolean)
+            If Not m_tbProperties.Columns("AllowNull") Then m_tbProperties.Columns.Add("AllowNull", DataTypeEnum.tBoolean)
 
             'New property with 4.0 version, but also added here to fix support tickets
-            If Not m_tbProperties.Columns("DeleteMethod") Then m_tbProperties.Columns.Add("DeleteMethod", DataTypeEnum.Byte)
+            If Not m_tbProperties.Columns("DeleteMethod") Then m_tbProperties.Columns.Add("DeleteMethod", DataTypeEnum.tByte)
 
             'New property with the 3.9 version
-            If Not m_tbProperties.Columns("Editable") Then m_tbProperties.Columns.Add("Editable", DataTypeEnum.Byte)
+            If Not m_tbProperties.Columns("Editable") Then m_tbProperties.Columns.Add("Editable", DataTypeEnum.tByte)
 
             'All properties which were added to the mappedproperties but not yet here
-            If Not m_tbProperties.Columns("RegularExpression") Then m_tbProperties.Columns.Add("RegularExpression", DataTypeEnum.String)
-            If Not m_tbProperties.Columns("UniqueStatement") Then m_tbProperties.Columns.Add("UniqueStatement", DataTypeEnum.String)
+            If Not m_tbProperties.Columns("RegularExpression") Then m_tbProperties.Columns.Add("RegularExpression", DataTypeEnum.tString)
+            If Not m_tbProperties.Columns("UniqueStatement") Then m_tbProperties.Columns.Add("UniqueStatement", DataTypeEnum.tString)
 
-            If Not m_tbProperties.Columns("AutoNumber") Then m_tbProperties.Columns.Add("AutoNumber", DataTypeEnum.Byte)
-            If Not m_tbProperties.Columns("AutoNumberKey") Then m_tbProperties.Columns.Add("AutoNumberKey", DataTypeEnum.String)
-            If Not m_tbProperties.Columns("LookUp") Then m_tbProperties.Columns.Add("LookUp", DataTypeEnum.Byte)
-            If Not m_tbProperties.Columns("LookUpKey") Then m_tbProperties.Columns.Add("LookUpKey", DataTypeEnum.String)
-            If Not m_tbProperties.Columns("LookUpDestField") Then m_tbProperties.Columns.Add("LookUpDestField", DataTypeEnum.String)
-            If Not m_tbProperties.Columns("RequiresValue") Then m_tbProperties.Columns.Add("RequiresValue", DataTypeEnum.Boolean)
-            If Not m_tbProperties.Columns("RecommendedValue") Then m_tbProperties.Columns.Add("RecommendedValue", DataTypeEnum.Boolean)
-            If Not m_tbProperties.Columns("SQL_Calculation") Then m_tbProperties.Columns.Add("SQL_Calculation", DataTypeEnum.String)
-            If Not m_tbProperties.Columns("UpdateParentBOProperty") Then m_tbProperties.Columns.Add("UpdateParentBOProperty", DataTypeEnum.String)
-            If Not m_tbProperties.Columns("UpdateParentUpdateProperty") Then m_tbProperties.Columns.Add("UpdateParentUpdateProperty", DataTypeEnum.String)
-            If Not m_tbProperties.Columns("ValidationRuleRecommendedSQL") Then m_tbProperties.Columns.Add("ValidationRuleRecommendedSQL", DataTypeEnum.String)
+            If Not m_tbProperties.Columns("AutoNumber") Then m_tbProperties.Columns.Add("AutoNumber", DataTypeEnum.tByte)
+            If Not m_tbProperties.Columns("AutoNumberKey") Then m_tbProperties.Columns.Add("AutoNumberKey", DataTypeEnum.tString)
+            If Not m_tbProperties.Columns("LookUp") Then m_tbProperties.Columns.Add("LookUp", DataTypeEnum.tByte)
+            If Not m_tbProperties.Columns("LookUpKey") Then m_tbProperties.Columns.Add("LookUpKey", DataTypeEnum.tString)
+            If Not m_tbProperties.Columns("LookUpDestField") Then m_tbProperties.Columns.Add("LookUpDestField", DataTypeEnum.tString)
+            If Not m_tbProperties.Columns("RequiresValue") Then m_tbProperties.Columns.Add("RequiresValue", DataTypeEnum.tBoolean)
+            If Not m_tbProperties.Columns("RecommendedValue") Then m_tbProperties.Columns.Add("RecommendedValue", DataTypeEnum.tBoolean)
+            If Not m_tbProperties.Columns("SQL_Calculation") Then m_tbProperties.Columns.Add("SQL_Calculation", DataTypeEnum.tString)
+            If Not m_tbProperties.Columns("UpdateParentBOProperty") Then m_tbProperties.Columns.Add("UpdateParentBOProperty", DataTypeEnum.tString)
+            If Not m_tbProperties.Columns("UpdateParentUpdateProperty") Then m_tbProperties.Columns.Add("UpdateParentUpdateProperty", DataTypeEnum.tString)
+            If Not m_tbProperties.Columns("ValidationRuleRecommendedSQL") Then m_tbProperties.Columns.Add("ValidationRuleRecommendedSQL", DataTypeEnum.tString)
 
             ' MappedProperties and MappedPropertyTypes are parallel arrays read by the same index.
             ' If the types array is shorter, the resulting IndexOutOfRangeException is rethrown as
@@ -240,7 +240,7 @@ Namespace BusinessObjects
                     ' property that exists but holds Nothing also ends with a fresh empty table,
                     ' through the copy step below.
                     AddStreamTableFields(m_tbCalculatedProperties)
-                    m_tbCalculatedProperties.Columns.Add("SQL_Calculation", DataTypeEnum.String)
+                    m_tbCalculatedProperties.Columns.Add("SQL_Calculation", DataTypeEnum.tString)
                     Exit Sub
                 End If
 
@@ -260,7 +260,7 @@ Namespace BusinessObjects
                 If InTable Is Nothing Then
                     m_tbCalculatedProperties = New Table
                     AddStreamTableFields(m_tbCalculatedProperties)
-                    m_tbCalculatedProperties.Columns.Add("SQL_Calculation", DataTypeEnum.String)
+                    m_tbCalculatedProperties.Columns.Add("SQL_Calculation", DataTypeEnum.tString)
                 Else
                     ' The stored table is checked with the "calculate" kind before it replaces the
                     ' field.
@@ -271,7 +271,7 @@ Namespace BusinessObjects
                 'De properties eerst omzetten zodanig dat rows naar boven bewegen nav verplaatsen in parent
                 OutTable = New Table
                 AddStreamTableFields(OutTable)
-                OutTable.Columns.Add("SQL_Calculation", DataTypeEnum.String)
+                OutTable.Columns.Add("SQL_Calculation", DataTypeEnum.tString)
 
                 OutTable.Rows.Add(m_tbCalculatedProperties.RowCount)
                 For i = 0 To m_tbCalculatedProperties.RowCount - 1
@@ -285,7 +285,7 @@ Namespace BusinessObjects
             Catch
                 m_tbCalculatedProperties = New Table
                 AddStreamTableFields(m_tbCalculatedProperties)
-                m_tbCalculatedProperties.Columns.Add("SQL_Calculation", DataTypeEnum.String)
+                m_tbCalculatedProperties.Columns.Add("SQL_Calculation", DataTypeEnum.tString)
             End Try
         End Sub
 #End Region
@@ -469,42 +469,42 @@ Namespace BusinessObjects
         ''' </remarks>
         Private Sub AddStreamTableFields(ByVal DestTable As Table)
             ' let op: vb-versie heeft dezelfde propertynamen uitgeschreven
-            DestTable.Columns.Add("SortHint", DataTypeEnum.String)
+            DestTable.Columns.Add("SortHint", DataTypeEnum.tString)
             ' The stream set uses Field and an Int16 Datatype where the property set uses Table
             ' and a string SQLDatatype. It has no RegularExpression, UniqueStatement, AutoNumber,
             ' LookUp or SQL_Calculation columns.
-            DestTable.Columns.Add("PropertyName", DataTypeEnum.String)
-            DestTable.Columns.Add("Field", DataTypeEnum.String)
-            DestTable.Columns.Add("ContentType", DataTypeEnum.Byte)
-            DestTable.Columns.Add("Editable", DataTypeEnum.Byte)
-            DestTable.Columns.Add("Datatype", DataTypeEnum.Int16)
-            DestTable.Columns.Add("Default", DataTypeEnum.String)
-            DestTable.Columns.Add("DBDefault", DataTypeEnum.String)
-            DestTable.Columns.Add("Min", DataTypeEnum.String)
-            DestTable.Columns.Add("Max", DataTypeEnum.String)
-            DestTable.Columns.Add("BrowseGUID", DataTypeEnum.String)
-            DestTable.Columns.Add("ValidationRuleSQL", DataTypeEnum.String)
-            DestTable.Columns.Add("MaxLength", DataTypeEnum.Byte)
-            DestTable.Columns.Add("DeleteMethod", DataTypeEnum.Byte)
-            DestTable.Columns.Add("Tag1", DataTypeEnum.String)
-            DestTable.Columns.Add("Tag2", DataTypeEnum.String)
-            DestTable.Columns.Add("Tag3", DataTypeEnum.String)
-            DestTable.Columns.Add("Description", DataTypeEnum.String)
-            DestTable.Columns.Add("UpdateParent", DataTypeEnum.String)
-            DestTable.Columns.Add("Read", DataTypeEnum.String)
-            DestTable.Columns.Add("Write", DataTypeEnum.String)
-            DestTable.Columns.Add("ListItems", DataTypeEnum.ObjectArray)
-            DestTable.Columns.Add("ListStrict", DataTypeEnum.Boolean)
-            DestTable.Columns.Add("TriggerPrecondition", DataTypeEnum.String)
-            DestTable.Columns.Add("TriggerStatement", DataTypeEnum.String)
-            DestTable.Columns.Add("TriggerEveryTime", DataTypeEnum.Byte)
-            DestTable.Columns.Add("SynchronizeWithProperty", DataTypeEnum.String)
-            DestTable.Columns.Add("AllowNull", DataTypeEnum.Boolean)
-            DestTable.Columns.Add("RequiresValue", DataTypeEnum.Boolean)
-            DestTable.Columns.Add("RecommendedValue", DataTypeEnum.Boolean)
-            DestTable.Columns.Add("UpdateParentBOProperty", DataTypeEnum.String)
-            DestTable.Columns.Add("UpdateParentUpdateProperty", DataTypeEnum.String)
-            DestTable.Columns.Add("ValidationRuleRecommendedSQL", DataTypeEnum.String)
+            DestTable.Columns.Add("PropertyName", DataTypeEnum.tString)
+            DestTable.Columns.Add("Field", DataTypeEnum.tString)
+            DestTable.Columns.Add("ContentType", DataTypeEnum.tByte)
+            DestTable.Columns.Add("Editable", DataTypeEnum.tByte)
+            DestTable.Columns.Add("Datatype", DataTypeEnum.tShort)
+            DestTable.Columns.Add("Default", DataTypeEnum.tString)
+            DestTable.Columns.Add("DBDefault", DataTypeEnum.tString)
+            DestTable.Columns.Add("Min", DataTypeEnum.tString)
+            DestTable.Columns.Add("Max", DataTypeEnum.tString)
+            DestTable.Columns.Add("BrowseGUID", DataTypeEnum.tString)
+            DestTable.Columns.Add("ValidationRuleSQL", DataTypeEnum.tString)
+            DestTable.Columns.Add("MaxLength", DataTypeEnum.tByte)
+            DestTable.Columns.Add("DeleteMethod", DataTypeEnum.tByte)
+            DestTable.Columns.Add("Tag1", DataTypeEnum.tString)
+            DestTable.Columns.Add("Tag2", DataTypeEnum.tString)
+            DestTable.Columns.Add("Tag3", DataTypeEnum.tString)
+            DestTable.Columns.Add("Description", DataTypeEnum.tString)
+            DestTable.Columns.Add("UpdateParent", DataTypeEnum.tString)
+            DestTable.Columns.Add("Read", DataTypeEnum.tString)
+            DestTable.Columns.Add("Write", DataTypeEnum.tString)
+            DestTable.Columns.Add("ListItems", DataTypeEnum.tByteArray)
+            DestTable.Columns.Add("ListStrict", DataTypeEnum.tBoolean)
+            DestTable.Columns.Add("TriggerPrecondition", DataTypeEnum.tString)
+            DestTable.Columns.Add("TriggerStatement", DataTypeEnum.tString)
+            DestTable.Columns.Add("TriggerEveryTime", DataTypeEnum.tByte)
+            DestTable.Columns.Add("SynchronizeWithProperty", DataTypeEnum.tString)
+            DestTable.Columns.Add("AllowNull", DataTypeEnum.tBoolean)
+            DestTable.Columns.Add("RequiresValue", DataTypeEnum.tBoolean)
+            DestTable.Columns.Add("RecommendedValue", DataTypeEnum.tBoolean)
+            DestTable.Columns.Add("UpdateParentBOProperty", DataTypeEnum.tString)
+            DestTable.Columns.Add("UpdateParentUpdateProperty", DataTypeEnum.tString)
+            DestTable.Columns.Add("ValidationRuleRecommendedSQL", DataTypeEnum.tString)
 
             ' Only this loop checks for existing columns; the fixed list above is added unguarded.
             For c As Integer = 0 To EditPropertyItem.MappedProperties.GetUpperBound(0)
@@ -525,51 +525,51 @@ Namespace BusinessObjects
         ''' </remarks>
         Private Sub AddTableFields(ByVal DestTable As Table)
             ' let op: vb-versie heeft dezelfde propertynamen uitgeschreven
-            DestTable.Columns.Add("SortHint", DataTypeEnum.String)
+            DestTable.Columns.Add("SortHint", DataTypeEnum.tString)
             ' For a new table, this order is the column order the grid shows. Stored tables
             ' receive later columns at the end through GetPropTable.
-            DestTable.Columns.Add("PropertyName", DataTypeEnum.String)
-            DestTable.Columns.Add("Table", DataTypeEnum.String)
+            DestTable.Columns.Add("PropertyName", DataTypeEnum.tString)
+            DestTable.Columns.Add("Table", DataTypeEnum.tString)
             'ItemID er uit gehaald -> altijd gereed via export
-            DestTable.Columns.Add("ContentType", DataTypeEnum.Byte)
-            DestTable.Columns.Add("Editable", DataTypeEnum.Byte)            'added with V3.8
-            DestTable.Columns.Add("SQLDatatype", DataTypeEnum.String)
-            DestTable.Columns.Add("Default", DataTypeEnum.String)
-            DestTable.Columns.Add("DBDefault", DataTypeEnum.String)
-            DestTable.Columns.Add("Min", DataTypeEnum.String)
-            DestTable.Columns.Add("Max", DataTypeEnum.String)
-            DestTable.Columns.Add("BrowseGUID", DataTypeEnum.String)
-            DestTable.Columns.Add("ValidationRuleSQL", DataTypeEnum.String)
-            DestTable.Columns.Add("MaxLength", DataTypeEnum.Byte)           'added with V3.9
-            DestTable.Columns.Add("AllowNull", DataTypeEnum.Boolean)        'added with V3.6
-            DestTable.Columns.Add("DeleteMethod", DataTypeEnum.Byte)
-            DestTable.Columns.Add("Tag1", DataTypeEnum.String)
-            DestTable.Columns.Add("Tag2", DataTypeEnum.String)
-            DestTable.Columns.Add("Tag3", DataTypeEnum.String)
-            DestTable.Columns.Add("Description", DataTypeEnum.String)
-            DestTable.Columns.Add("UpdateParent", DataTypeEnum.String)
-            DestTable.Columns.Add("Read", DataTypeEnum.String)
-            DestTable.Columns.Add("Write", DataTypeEnum.String)
-            DestTable.Columns.Add("ListItems", DataTypeEnum.ObjectArray)    'adjusted with V3.7
-            DestTable.Columns.Add("ListStrict", DataTypeEnum.Boolean)
-            DestTable.Columns.Add("RegularExpression", DataTypeEnum.String)
-            DestTable.Columns.Add("TriggerPrecondition", DataTypeEnum.String)
-            DestTable.Columns.Add("TriggerStatement", DataTypeEnum.String)
-            DestTable.Columns.Add("TriggerEveryTime", DataTypeEnum.Byte)
-            DestTable.Columns.Add("UniqueStatement", DataTypeEnum.String)
-            DestTable.Columns.Add("AutoNumber", DataTypeEnum.Byte)
-            DestTable.Columns.Add("AutoNumberKey", DataTypeEnum.String)
-            DestTable.Columns.Add("LookUp", DataTypeEnum.Byte)
-            DestTable.Columns.Add("LookUpKey", DataTypeEnum.String)
-            DestTable.Columns.Add("LookUpDestField", DataTypeEnum.String)
-            DestTable.Columns.Add("SynchronizeWithProperty", DataTypeEnum.String)
-            DestTable.Columns.Add("RequiresValue", DataTypeEnum.Boolean)        'added with V4.4
-            DestTable.Columns.Add("RecommendedValue", DataTypeEnum.Boolean)     'added with V4.4
-            DestTable.Columns.Add("SQL_Calculation", DataTypeEnum.String)
+            DestTable.Columns.Add("ContentType", DataTypeEnum.tByte)
+            DestTable.Columns.Add("Editable", DataTypeEnum.tByte)            'added with V3.8
+            DestTable.Columns.Add("SQLDatatype", DataTypeEnum.tString)
+            DestTable.Columns.Add("Default", DataTypeEnum.tString)
+            DestTable.Columns.Add("DBDefault", DataTypeEnum.tString)
+            DestTable.Columns.Add("Min", DataTypeEnum.tString)
+            DestTable.Columns.Add("Max", DataTypeEnum.tString)
+            DestTable.Columns.Add("BrowseGUID", DataTypeEnum.tString)
+            DestTable.Columns.Add("ValidationRuleSQL", DataTypeEnum.tString)
+            DestTable.Columns.Add("MaxLength", DataTypeEnum.tByte)           'added with V3.9
+            DestTable.Columns.Add("AllowNull", DataTypeEnum.tBoolean)        'added with V3.6
+            DestTable.Columns.Add("DeleteMethod", DataTypeEnum.tByte)
+            DestTable.Columns.Add("Tag1", DataTypeEnum.tString)
+            DestTable.Columns.Add("Tag2", DataTypeEnum.tString)
+            DestTable.Columns.Add("Tag3", DataTypeEnum.tString)
+            DestTable.Columns.Add("Description", DataTypeEnum.tString)
+            DestTable.Columns.Add("UpdateParent", DataTypeEnum.tString)
+            DestTable.Columns.Add("Read", DataTypeEnum.tString)
+            DestTable.Columns.Add("Write", DataTypeEnum.tString)
+            DestTable.Columns.Add("ListItems", DataTypeEnum.tByteArray)    'adjusted with V3.7
+            DestTable.Columns.Add("ListStrict", DataTypeEnum.tBoolean)
+            DestTable.Columns.Add("RegularExpression", DataTypeEnum.tString)
+            DestTable.Columns.Add("TriggerPrecondition", DataTypeEnum.tString)
+            DestTable.Columns.Add("TriggerStatement", DataTypeEnum.tString)
+            DestTable.Columns.Add("TriggerEveryTime", DataTypeEnum.tByte)
+            DestTable.Columns.Add("UniqueStatement", DataTypeEnum.tString)
+            DestTable.Columns.Add("AutoNumber", DataTypeEnum.tByte)
+            DestTable.Columns.Add("AutoNumberKey", DataTypeEnum.tString)
+            DestTable.Columns.Add("LookUp", DataTypeEnum.tByte)
+            DestTable.Columns.Add("LookUpKey", DataTypeEnum.tString)
+            DestTable.Columns.Add("LookUpDestField", DataTypeEnum.tString)
+            DestTable.Columns.Add("SynchronizeWithProperty", DataTypeEnum.tString)
+            DestTable.Columns.Add("RequiresValue", DataTypeEnum.tBoolean)        'added with V4.4
+            DestTable.Columns.Add("RecommendedValue", DataTypeEnum.tBoolean)     'added with V4.4
+            DestTable.Columns.Add("SQL_Calculation", DataTypeEnum.tString)
             'Stream specific:
-            DestTable.Columns.Add("UpdateParentBOProperty", DataTypeEnum.String)
-            DestTable.Columns.Add("UpdateParentUpdateProperty", DataTypeEnum.String)
-            DestTable.Columns.Add("ValidationRuleRecommendedSQL", DataTypeEnum.String)
+            DestTable.Columns.Add("UpdateParentBOProperty", DataTypeEnum.tString)
+            DestTable.Columns.Add("UpdateParentUpdateProperty", DataTypeEnum.tString)
+            DestTable.Columns.Add("ValidationRuleRecommendedSQL", DataTypeEnum.tString)
 
             ' The mapped properties come last, after the fixed list, and are skipped when a fixed
             ' column already has the same name.

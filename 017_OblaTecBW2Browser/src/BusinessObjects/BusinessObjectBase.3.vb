@@ -27,31 +27,31 @@ Namespace BusinessObjects
         Private Sub AddActionFields(tb As Tools.Table)
 
             'Add columns not existing in the table.
-            If (Not tb.Columns("Type")) Then tb.Columns.Add("Type", DataTypeEnum.Integer)
-            If (Not tb.Columns("Key")) Then tb.Columns.Add("Key", DataTypeEnum.VarChar)
-            If (Not tb.Columns("PictureID")) Then tb.Columns.Add("PictureID", DataTypeEnum.VarChar)
-            If (Not tb.Columns("Parameters")) Then tb.Columns.Add("Parameters", DataTypeEnum.VarChar)
-            If (Not tb.Columns("ShowInToolbar")) Then tb.Columns.Add("ShowInToolbar", DataTypeEnum.Integer)
-            If (Not tb.Columns("RibbonProperties")) Then tb.Columns.Add("RibbonProperties", DataTypeEnum.VarChar)
-            If (Not tb.Columns("CaptionKey")) Then tb.Columns.Add("CaptionKey", DataTypeEnum.VarChar)
-            If (Not tb.Columns("ToolTipTextKey")) Then tb.Columns.Add("ToolTipTextKey", DataTypeEnum.VarChar)
-            If (Not tb.Columns("ActionTextKey")) Then tb.Columns.Add("ActionTextKey", DataTypeEnum.VarChar)
-            If (Not tb.Columns("Action_ID")) Then tb.Columns.Add("Action_ID", DataTypeEnum.Number)
-            If (Not tb.Columns("Action_Level")) Then tb.Columns.Add("Action_Level", DataTypeEnum.Integer)
-            If (Not tb.Columns("Action_Order")) Then tb.Columns.Add("Action_Order", DataTypeEnum.Integer)
-            If (Not tb.Columns("SecurityEnabled")) Then tb.Columns.Add("SecurityEnabled", DataTypeEnum.Boolean)
-            If (Not tb.Columns("Roles")) Then tb.Columns.Add("Roles", DataTypeEnum.Table)
-            If (Not tb.Columns("SQLRestriction")) Then tb.Columns.Add("SQLRestriction", DataTypeEnum.VarChar)
-            If (Not tb.Columns("RestrictionStyle")) Then tb.Columns.Add("RestrictionStyle", DataTypeEnum.Integer)
-            If (Not tb.Columns("TableDefaultValues")) Then tb.Columns.Add("TableDefaultValues", DataTypeEnum.Table)
-            If (Not tb.Columns("TablePropertyValues")) Then tb.Columns.Add("TablePropertyValues", DataTypeEnum.Table)
-            If (Not tb.Columns("CurrentCaption")) Then tb.Columns.Add("CurrentCaption", DataTypeEnum.VarChar)
+            If (Not tb.Columns("Type")) Then tb.Columns.Add("Type", DataTypeEnum.tInteger)
+            If (Not tb.Columns("Key")) Then tb.Columns.Add("Key", DataTypeEnum.tString)
+            If (Not tb.Columns("PictureID")) Then tb.Columns.Add("PictureID", DataTypeEnum.tString)
+            If (Not tb.Columns("Parameters")) Then tb.Columns.Add("Parameters", DataTypeEnum.tString)
+            If (Not tb.Columns("ShowInToolbar")) Then tb.Columns.Add("ShowInToolbar", DataTypeEnum.tInteger)
+            If (Not tb.Columns("RibbonProperties")) Then tb.Columns.Add("RibbonProperties", DataTypeEnum.tString)
+            If (Not tb.Columns("CaptionKey")) Then tb.Columns.Add("CaptionKey", DataTypeEnum.tString)
+            If (Not tb.Columns("ToolTipTextKey")) Then tb.Columns.Add("ToolTipTextKey", DataTypeEnum.tString)
+            If (Not tb.Columns("ActionTextKey")) Then tb.Columns.Add("ActionTextKey", DataTypeEnum.tString)
+            If (Not tb.Columns("Action_ID")) Then tb.Columns.Add("Action_ID", DataTypeEnum.tDecimal)
+            If (Not tb.Columns("Action_Level")) Then tb.Columns.Add("Action_Level", DataTypeEnum.tInteger)
+            If (Not tb.Columns("Action_Order")) Then tb.Columns.Add("Action_Order", DataTypeEnum.tInteger)
+            If (Not tb.Columns("SecurityEnabled")) Then tb.Columns.Add("SecurityEnabled", DataTypeEnum.tBoolean)
+            If (Not tb.Columns("Roles")) Then tb.Columns.Add("Roles", DataTypeEnum.tByteArray)
+            If (Not tb.Columns("SQLRestriction")) Then tb.Columns.Add("SQLRestriction", DataTypeEnum.tString)
+            If (Not tb.Columns("RestrictionStyle")) Then tb.Columns.Add("RestrictionStyle", DataTypeEnum.tInteger)
+            If (Not tb.Columns("TableDefaultValues")) Then tb.Columns.Add("TableDefaultValues", DataTypeEnum.tByteArray)
+            If (Not tb.Columns("TablePropertyValues")) Then tb.Columns.Add("TablePropertyValues", DataTypeEnum.tByteArray)
+            If (Not tb.Columns("CurrentCaption")) Then tb.Columns.Add("CurrentCaption", DataTypeEnum.tString)
 
 
             ' Defaults are written only when the column is created here. Every existing action
             ' then gets SubStructureOrInline3, whatever its Type.
             If (Not tb.Columns("GroupStructureType")) Then
-                tb.Columns.Add("GroupStructureType", DataTypeEnum.Integer)
+                tb.Columns.Add("GroupStructureType", DataTypeEnum.tInteger)
 
                 For i As Integer = 0 To (tb.RowCount - 1)
                     Dim atype As Byte = CByte(tb.GetValue(i, "Type"))
@@ -61,7 +61,7 @@ Namespace BusinessObjects
             ' The backfill depends on Type. PropertyChange gets OpenForWrite, CreateItem gets
             ' OpenReadOnly and every other type gets Normal.
             If (Not tb.Columns("ItemOpenStyle")) Then
-                tb.Columns.Add("ItemOpenStyle", DataTypeEnum.Integer)
+                tb.Columns.Add("ItemOpenStyle", DataTypeEnum.tInteger)
 
                 For i As Integer = 0 To (tb.RowCount - 1)
                     Dim atype As ActionInfo.ActionType = CType(tb.GetValue(i, "Type"), ActionInfo.ActionType)
@@ -78,7 +78,7 @@ Namespace BusinessObjects
             ' Method and PropertyChange actions default to MultipleSelect and all other types to
             ' SingleSelect.
             If (Not tb.Columns("ControlActionAvailability")) Then
-                tb.Columns.Add("ControlActionAvailability", DataTypeEnum.Integer)
+                tb.Columns.Add("ControlActionAvailability", DataTypeEnum.tInteger)
 
                 For i As Integer = 0 To (tb.RowCount - 1)
                     Dim atype As ActionInfo.ActionType = CType(tb.GetValue(i, "Type"), ActionInfo.ActionType)
@@ -91,7 +91,7 @@ Namespace BusinessObjects
             End If
 
             If (Not tb.Columns("CustomString")) Then
-                tb.Columns.Add("CustomString", DataTypeEnum.VarChar)
+                tb.Columns.Add("CustomString", DataTypeEnum.tString)
                 ' Existing rows get an empty string, so none is left without a value in the new
                 ' column.
                 For i As Integer = 0 To (tb.RowCount - 1)
@@ -323,10 +323,10 @@ Namespace BusinessObjects
                     End If
 
                 Case "CreateActionSeparator"
-                    AddAction(ActionInfo.ActionType.ActionSeparator)
+                    AddAction(ActionInfo.ActionType.Separator)
 
                 Case "CreateActionStructure"
-                    AddAction(ActionInfo.ActionType.ActionStructure)
+                    AddAction(ActionInfo.ActionType.MenuStructure)
                     ' A structure is opened for editing right after creation. Captions are updated
                     ' even if Host is Nothing, and only the grid refresh depends on Host.
                     OpenAction()
@@ -337,10 +337,10 @@ Namespace BusinessObjects
                     End If
 
                 Case "CreateActionAttachment"
-                    AddAction(ActionInfo.ActionType.DropAttachFile)
+                    AddAction(ActionInfo.ActionType.AddAttachment)
 
                 Case "CreateActionWizard"
-                    Dim mItem As ActionItem = CType(CreateItem("47e8e2c6-1b67-4f0c-944f-680ec4fdc93a", False), CreateActionItem)
+                    Dim mItem As CreateActionItem = CType(CreateItem("47e8e2c6-1b67-4f0c-944f-680ec4fdc93a", False), CreateActionItem)
                     ' The wizard needs this object's GUID and its action table before FillList
                     ' builds its list.
                     CType(mItem, CreateActionItem).m_DestBrowseGUID = Me.GUID

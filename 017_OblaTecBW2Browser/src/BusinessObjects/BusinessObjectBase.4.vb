@@ -101,7 +101,7 @@ Partial Public Class BusinessObjectBase
             Properties.Item("TableActions").Value = SaveTable(m_tbActions)
             m_ActionsChanged = True
             If Host IsNot Nothing Then
-                Dim tg As Controls.TreeGrid = Host.Item("TGActions")
+                Dim tg As Controls.TreeGrid = Host.Control("TGActions")
                 Dim currentTable As Table = tg.InnerTable
                 tg.RefreshDataRaw()
                 tg.SetTableLevelOrder(False)
@@ -155,7 +155,7 @@ Partial Public Class BusinessObjectBase
         If m_tbActions.CurrentRowIndex >= 0 AndAlso m_tbActions.RowCount > 0 Then
             rowOrder = m_tbActions.GetValueAsInt32(m_tbActions.CurrentRowIndex, "Action_Order")
         End If
-        AddAction(type, Guid.NewGuid.ToString, rowOrder)
+        AddAction(type, System.Guid.NewGuid.ToString, rowOrder)
     End Sub
 
     Private Sub AddAction(ByVal type As OblaTec.BW2Browser.Infos.ActionInfo.ActionType, ByVal key As String, ByVal rowOrder As Integer)
@@ -241,7 +241,7 @@ Partial Public Class BusinessObjectBase
         Properties.Item("TableActions").Value = SaveTable(m_tbActions)
 
         If Host IsNot Nothing Then
-            Dim tg As Controls.TreeGrid = Host.Item("TGActions")
+            Dim tg As Controls.TreeGrid = Host.Control("TGActions")
             Dim currentTable As Table = tg.InnerTable
             tg.RefreshDataRaw()
             tg.SetTableLevelOrder(False)
@@ -267,7 +267,7 @@ Partial Public Class BusinessObjectBase
                     ' A failed grid refresh is only traced and does not stop the table from being
                     ' saved.
                     Try
-                        Dim TG As Controls.TreeGrid = Host.Item("TGActions")
+                        Dim TG As Controls.TreeGrid = Host.Control("TGActions")
                         TG.RefreshData()
                         TG.Refresh()
                     Catch ex As Exception

@@ -284,7 +284,7 @@ Namespace BusinessObjects
                 ' Host is Nothing when no designer is attached. The stored bytes are then still
                 ' updated, but no grid is refreshed.
                 If Not Host Is Nothing Then
-                    Dim TGProperties = CType(Host.Item("TGProperties"), Controls.TreeGrid)
+                    Dim TGProperties = CType(Host.Control("TGProperties"), Controls.TreeGrid)
                     TGProperties.InnerTable = m_tbProperties
                     TGProperties.RefreshData()
                 End If
@@ -354,7 +354,7 @@ Namespace BusinessObjects
                 ' Runs before m_tbActions is serialized. Errors from the grid are ignored so
                 ' saving goes on.
                 Try
-                    Dim TGActions = CType(Host.Item("TGActions"), Controls.TreeGrid)
+                    Dim TGActions = CType(Host.Control("TGActions"), Controls.TreeGrid)
                     TGActions.SetTableLevelOrder(True)
                     TGActions.Refresh()
                 Catch
@@ -532,7 +532,7 @@ Namespace BusinessObjects
         ''' clipboard format is the same as for the whole table, so PasteProperties accepts either.
         ''' </summary>
         Private Sub CopySelectedProperties()
-            Dim TG = CType(Host.Item("TGProperties"), Controls.TreeGrid)
+            Dim TG = CType(Host.Control("TGProperties"), Controls.TreeGrid)
             Dim tbCopy = New Tools.Table
             Dim c, r As Integer
             ' Reads the grid's InnerTable, so the copy reflects what the grid shows rather than

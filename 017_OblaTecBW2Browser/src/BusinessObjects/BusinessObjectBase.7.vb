@@ -46,12 +46,12 @@ Namespace BusinessObjects
                 blnChanged = True
             End If
 
-            If CType(m_tbProperties.GetValueAsInt32(p, "ContentType"), Infos.PropertyInfo.ContentTypeEnum) <> propertyInfo.ContentType Then
+            If CType(m_tbProperties.GetValueAsInt32(p, "ContentType"), Infos.PropertyInfo.ContentType) <> propertyInfo.ContentType Then
                 m_tbProperties.SetValue(p, "ContentType", CType(propertyInfo.ContentType, Integer))
                 blnChanged = True
             End If
 
-            If CType(m_tbProperties.GetValue(p, "AutoNumber"), Infos.PropertyInfo.AutoNumberTypeEnum) <> propertyInfo.AutoNumberType Then
+            If CType(m_tbProperties.GetValue(p, "AutoNumber"), Infos.PropertyInfo.AutoNumberType) <> propertyInfo.AutoNumberType Then
                 m_tbProperties.SetValue(p, "AutoNumber", propertyInfo.AutoNumberType)
                 blnChanged = True
             End If
@@ -228,7 +228,7 @@ Namespace BusinessObjects
             Next
 
             Portal.WriteDeleteMutation(db, CStr(boi.ID), BusinessObject.ID, boi.GUID)
-            Portal.PostServerEvent(db, ServerEventEnum.DestroyBO, boi.ID, BusinessObject.ID, Long.MaxValue, Long.MaxValue, "DestroyBO", "")
+            Portal.PostServerEvent(db, ServerEventEnum.DeleteEvent, boi.ID, BusinessObject.ID, Long.MaxValue, Long.MaxValue, "DestroyBO", "")
 
             db.Execute()
             db.Dispose()

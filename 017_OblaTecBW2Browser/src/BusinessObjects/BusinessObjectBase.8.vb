@@ -500,7 +500,7 @@ Public Class CreateBusinessObjectWizard
     Protected Overrides Sub OnCreate()
         ' Stays 0 on cancel; only ButtonOK sets it to 1, which tells the caller the selection was
         ' confirmed.
-        Properties.Add("Button", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.NoContent, 0)
+        Properties.Add("Button", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 
 
         Application.Hourglass()

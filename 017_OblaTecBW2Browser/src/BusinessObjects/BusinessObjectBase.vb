@@ -114,9 +114,9 @@ Partial Public Class BusinessObjectBase : Inherits OverridableBusinessItem
         Menus.Add("CopySelectedActions", "CopyActions", "copy", "")
         Menus.Add("PasteSelectedActions", "paste", "paste", "")
         Menus.Add("CreateActionWizard", "CreateActionWizard", "Wizard", "TTTCreateActionWizard")
-        Menus.Add("CreateActionSeparator", "ActionType_" & ActionType.Separator, "separator", "ActionType_" & ActionType.Separator)
-        Menus.Add("CreateActionStructure", "ActionType_" & ActionType.Structure, "ActionType_Structure", "ActionType_" & ActionType.Structure)
-        Menus.Add("CreateActionAttachment", "ActionType_" & ActionType.Attachment, "AddAttachment", "ActionType_" & ActionType.Attachment)
+        Menus.Add("CreateActionSeparator", "ActionType_" & ActionInfo.ActionType.Separator, "separator", "ActionType_" & ActionInfo.ActionType.Separator)
+        Menus.Add("CreateActionStructure", "ActionType_" & ActionInfo.ActionType.MenuStructure, "ActionType_Structure", "ActionType_" & ActionInfo.ActionType.MenuStructure)
+        Menus.Add("CreateActionAttachment", "ActionType_" & ActionInfo.ActionType.AddAttachment, "AddAttachment", "ActionType_" & ActionInfo.ActionType.AddAttachment)
         Menus.Add("AddCalculatedProperty", "AddCalculatedProperty", "new", "TTTAddCalculatedProperty")
         Menus.Add("RemoveCalculatedProperty", "RemoveCalculatedProperty", "delete", "TTTRemoveCalculatedProperty")
 
@@ -146,7 +146,7 @@ Partial Public Class BusinessObjectBase : Inherits OverridableBusinessItem
             ' Stays at its default when CaptionKey is empty, so no translation is opened.
             If key.ID <> 0 Then
                 Try
-                    Trans = OpenItem(key.ID, OpenStyle.Normal, Nothing)
+                    Trans = OpenItem(key.ID, OpenStyle.Normal, boi:=Nothing)
                 Catch
                 End Try
                 ' A failed open leaves Trans as Nothing and the translation is skipped. CaptionKey
@@ -301,7 +301,7 @@ Partial Public Class BusinessObjectBase : Inherits OverridableBusinessItem
 
     Private Function ConvertListItems(ByVal tb As Table) As Table
         ' CaptionKey is added even when no Caption columns exist.
-        If Not tb.Columns("CaptionKey") Then tb.Columns.Add("CaptionKey", DataTypeEnum.String)
+        If Not tb.Columns("CaptionKey") Then tb.Columns.Add("CaptionKey", DataTypeEnum.tString)
 
         If tb.Columns("Caption00") Then
             Dim i, x As Integer
@@ -353,7 +353,7 @@ Partial Public Class BusinessObjectBase : Inherits OverridableBusinessItem
             Exit Sub
         End If
 
-        m_tbBusinessObjectGroups.Columns.Add("CG_GUID", DataTypeEnum.Guid)
+        m_tbBusinessObjectGroups.Columns.Add("CG_GUID", DataTypeEnum.tUniqueID)
     End Sub
 
     Private Function GetUniqueName(ByVal Li As ListItems, ByVal Name As String) As String
@@ -503,12 +503,12 @@ Partial Public Class BusinessObjectBase : Inherits OverridableBusinessItem
         ' SetCacheListItems reads.
         If PropName = "stream" Then
             If Not tb.Columns("Field") Then
-                tb.Columns.Add("Field", DataTypeEnum.String)
+                tb.Columns.Add("Field", DataTypeEnum.tString)
                 rep = True
             End If
         End If
         If Not tb.Columns("PropertyName") Then
-            tb.Columns.Add("PropertyName", DataTypeEnum.String)
+            tb.Columns.Add("PropertyName", DataTypeEnum.tString)
             rep = True
         End If
 
@@ -528,10 +528,10 @@ Partial Public Class BusinessObjectBase : Inherits OverridableBusinessItem
             Tb = New Table
             Tb.SetBytes(b)
             If Not Tb.Columns("DBDefault") Then
-                Tb.Columns.Add("DBDefault", DataTypeEnum.String)
+                Tb.Columns.Add("DBDefault", DataTypeEnum.tString)
             End If
             If Not Tb.Columns("SynchronizeWithProperty") Then
-                Tb.Columns.Add("SynchronizeWithProperty", DataTypeEnum.String)
+                Tb.Columns.Add("SynchronizeWithProperty", DataTypeEnum.tString)
             End If
         End If
         If Not Tb Is Nothing Then
@@ -550,19 +550,19 @@ Partial Public Class BusinessObjectBase : Inherits OverridableBusinessItem
         ' Relies on m_tbProperties already being loaded. In the Creating handler GetPropTable runs
         ' just before this.
         If Not m_tbProperties.Columns("ContentType") Then
-            m_tbProperties.Columns.Add("ContentType", DataTypeEnum.Byte)
+            m_tbProperties.Columns.Add("ContentType", DataTypeEnum.tByte)
         End If
 
         If Not m_tbProperties.Columns("MaxLength") Then
-            m_tbProperties.Columns.Add("MaxLength", DataTypeEnum.Byte)
+            m_tbProperties.Columns.Add("MaxLength", DataTypeEnum.tByte)
         End If
 
         If Not m_tbProperties.Columns("DeleteMethod") Then
-            m_tbProperties.Columns.Add("DeleteMethod", DataTypeEnum.Byte)
+            m_tbProperties.Columns.Add("DeleteMethod", DataTypeEnum.tByte)
         End If
 
         If Not m_tbProperties.Columns("Editable") Then
-            m_tbProperties.Columns.Add("Editable", DataTypeEnum.Byte)
+            m_tbProperties.Columns.Add("Editable", DataTypeEnum.tByte)
         End If
     End Sub
 

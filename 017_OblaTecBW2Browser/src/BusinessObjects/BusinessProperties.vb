@@ -299,13 +299,13 @@ Namespace BusinessObjects
 					Return BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
 				Case BW2Global.DataTypeEnum.tDate
 					Return BusinessProperty.BusinessPropertyDataTypeEnum.tDate
-				Case BW2Global.DataTypeEnum.tFloat, BW2Global.DataTypeEnum.tDecimal
+				Case BW2Global.DataTypeEnum.tDouble, BW2Global.DataTypeEnum.tDecimal
 					Return BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal
 				Case BW2Global.DataTypeEnum.tString
 					Return BusinessProperty.BusinessPropertyDataTypeEnum.tString
-				Case BW2Global.DataTypeEnum.tGUID
+				Case BW2Global.DataTypeEnum.tUniqueID
 					Return BusinessProperty.BusinessPropertyDataTypeEnum.tGUID
-				Case BW2Global.DataTypeEnum.tBytes
+				Case BW2Global.DataTypeEnum.tByteArray
 					Return BusinessProperty.BusinessPropertyDataTypeEnum.tBytes
 			End Select
 		End Function

@@ -720,14 +720,14 @@ Namespace BusinessObjects
                                 ' only set manually/custom validation errors on businessitem
                                 ' system validation errors shall not be overwritten
                                 If Me.BusinessItem IsNot Nothing Then
-                                    Me.BusinessItem.Item(Me) = ex.DisplayText
+                                    Me.BusinessItem.InvalidProperty(Me) = ex.DisplayText
                                 End If
                                 Throw
                             Catch ex As Exception
                                 ' only set manually/custom validation errors on businessitem
                                 ' system validation errors shall not be overwritten
                                 If Me.BusinessItem IsNot Nothing Then
-                                    Me.BusinessItem.Item(Me) = ex.Message
+                                    Me.BusinessItem.InvalidProperty(Me) = ex.Message
                                 End If
                                 Throw New BW2InvalidDataException(Me, Me.FindControl(), ex, "")
                             End Try
@@ -747,7 +747,7 @@ Namespace BusinessObjects
                         ''
                         '' no change
                         ''
-                        If Me.BusinessItem IsNot Nothing Then Me.BusinessItem.Item(Me) = ""
+                        If Me.BusinessItem IsNot Nothing Then Me.BusinessItem.InvalidProperty(Me) = ""
                     End If
 
                     If lChanged Then
@@ -1607,7 +1607,7 @@ Namespace BusinessObjects
                             Dim lCachedProperties() As String = Split(.ConfigurationInfo.BusinessObjectInfos(.Cache.GetItemBOID(Obj)).CachedProperties.ToLower(CultureInfo.InvariantCulture), m_ListValueSeparator)
                             For lPictureKeyIndex = 0 To lCachedProperties.GetUpperBound(0)
                                 If lCachedProperties(lPictureKeyIndex).EndsWith("_picturekey") OrElse lCachedProperties(lPictureKeyIndex).EndsWith("_picturename") Then
-                                    lList.GetItem(Obj).m_PictureID = .Cache.GetCacheItem(Obj).Values.Item(lPictureKeyIndex)
+                                    lList.GetItem(Obj).m_PictureID = .Cache.GetCacheItem(Obj).Values(lPictureKeyIndex)
                                     Exit For
                                 End If
                             Next
@@ -1983,7 +1983,7 @@ Namespace BusinessObjects
         ''' </summary>
         Private Sub ProcessWithValidationException(ByVal Code As String, ByVal Reason As String)
             If Not Me.BusinessItem Is Nothing Then
-                Me.BusinessItem.Item(Me) = Code
+                Me.BusinessItem.InvalidProperty(Me) = Code
             End If
             Dim ex As New ArgumentException(Code)
             ex.Data.Add("Reason", Reason)
@@ -2003,7 +2003,7 @@ Namespace BusinessObjects
             If Not Me.BusinessItem Is Nothing Then
                 ' The previous error is cleared first, so a value that passes every check leaves
                 ' no stale message.
-                Me.BusinessItem.Item(Me) = String.Empty
+                Me.BusinessItem.InvalidProperty(Me) = String.Empty
             End If
 
             If m_Properties Is Nothing Then Exit Sub

@@ -175,12 +175,12 @@ Namespace BusinessObjects
                 Case BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean : dt = BW2Global.DataTypeEnum.tBoolean
                 Case BusinessProperty.BusinessPropertyDataTypeEnum.tBytes : dt = BW2Global.DataTypeEnum.tByteArray
                 Case BusinessProperty.BusinessPropertyDataTypeEnum.tBinary : dt = BW2Global.DataTypeEnum.tByteArray
-                Case BusinessProperty.BusinessPropertyDataTypeEnum.tColor : dt = BW2Global.DataTypeEnum.tInt32
-                Case BusinessProperty.BusinessPropertyDataTypeEnum.tDate : dt = BW2Global.DataTypeEnum.tDateTime
+                Case BusinessProperty.BusinessPropertyDataTypeEnum.tColor : dt = BW2Global.DataTypeEnum.tInteger
+                Case BusinessProperty.BusinessPropertyDataTypeEnum.tDate : dt = BW2Global.DataTypeEnum.tDate
                 Case BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal : dt = BW2Global.DataTypeEnum.tDouble
-                Case BusinessProperty.BusinessPropertyDataTypeEnum.tGUID : dt = BW2Global.DataTypeEnum.tGuid
-                Case BusinessProperty.BusinessPropertyDataTypeEnum.tID : dt = BW2Global.DataTypeEnum.tInt32
-                Case BusinessProperty.BusinessPropertyDataTypeEnum.tInteger : dt = BW2Global.DataTypeEnum.tInt64
+                Case BusinessProperty.BusinessPropertyDataTypeEnum.tGUID : dt = BW2Global.DataTypeEnum.tUniqueID
+                Case BusinessProperty.BusinessPropertyDataTypeEnum.tID : dt = BW2Global.DataTypeEnum.tInteger
+                Case BusinessProperty.BusinessPropertyDataTypeEnum.tInteger : dt = BW2Global.DataTypeEnum.tLong
                 Case BusinessProperty.BusinessPropertyDataTypeEnum.tString : dt = BW2Global.DataTypeEnum.tString
             End Select
             Return dt

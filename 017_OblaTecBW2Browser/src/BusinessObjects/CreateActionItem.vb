@@ -4,7 +4,7 @@ Imports OblaTec.BW2Browser.Forms
 
 Namespace BusinessObjects
 
-Friend Class CreateActionItem
+Partial Friend Class CreateActionItem
     Inherits BusinessItem
 
     Private m_ListAvailable As ListItems
@@ -17,7 +17,7 @@ Friend Class CreateActionItem
     End Sub
 
     Protected Overrides Sub OnCreate()
-        Properties.Add("Button", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.NoInfo, 0)
+        Properties.Add("Button", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 
         m_ListAvailable = New ListItems(False)
         m_ListAvailable.Type = ListItems.ListItemsType.MultiSelect
@@ -26,8 +26,8 @@ Friend Class CreateActionItem
     End Sub
 
     Protected Overrides Sub OnLayout()
-        CType(Host.Item("ListAvailable"), List).Value = m_ListAvailable
-        CType(Host.Item("ListSelected"), List).Value = m_ListSelected
+        CType(Host.Control("ListAvailable"), List).Value = m_ListAvailable
+        CType(Host.Control("ListSelected"), List).Value = m_ListSelected
     End Sub
 
     Protected Overrides Sub OnControlEvent(ByVal sender As Control, ByVal e As ControlEventArg)
@@ -58,8 +58,8 @@ Friend Class CreateActionItem
                         For Each l_tCE In l_hst
                             Add(CType(l_tCE.Key, String))
                         Next
-                        Host.Item("ListAvailable").Refresh()
-                        Host.Item("ListSelected").Refresh()
+                        Host.Control("ListAvailable").Refresh()
+                        Host.Control("ListSelected").Refresh()
                 End Select
             Case "ButtonRemove"
                 Select Case e.Name
@@ -77,8 +77,8 @@ Friend Class CreateActionItem
                         ' Returned items are appended at the end, so only the available list is
                         ' re-sorted.
                         m_ListAvailable.Sort()
-                        Host.Item("ListAvailable").Refresh()
-                        Host.Item("ListSelected").Refresh()
+                        Host.Control("ListAvailable").Refresh()
+                        Host.Control("ListSelected").Refresh()
                 End Select
         End Select
     End Sub
@@ -154,7 +154,7 @@ Friend Class CreateActionItem
                 ' business object. A failed lookup goes to the Catch, and the loop continues with
                 ' the next item.
                 If Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(l_GUID) Then
-                    Dim l_Container As GroupInfo = Portal.ConfigurationInfo.BusinessObjectGroupInfos(l_GUID)
+                    Dim l_Container As BusinessObjectGroupInfo = Portal.ConfigurationInfo.BusinessObjectGroupInfos(l_GUID)
                 Else
                     PictureKey = Portal.ConfigurationInfo.BusinessObjectInfos(l_GUID).PictureKey
                 End If

@@ -3,20 +3,20 @@ Imports OblaTec.BW2Browser.Tools
 Namespace BusinessObjects
 
     Public Class Cube
-        Inherits OblaTec.BW2Browser.BusinessObjects.OverridableBusinessItem
+        Inherits OblaTec.BW2Browser.OverridableBusinessItem
 
         Private m_PropertyChanging As Boolean = False
 
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Properties.Add("Runtime_SQLStatement", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.None, 0)
-            Properties.Add("Runtime_SQLWhere", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.None, 0)
-            Properties.Add("Runtime_TableNames", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.None, 0)
-            Properties.Add("Runtime_BaseTableName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.None, 0)
-            Properties.Add("Runtime_XML", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.None, 0)
-            Properties.Add("Runtime_DropBaseTableStatement", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.None, 0)
-            Properties.Add("Runtime_CreateBaseTableStatement", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.None, 0)
+            Properties.Add("Runtime_SQLStatement", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_SQLWhere", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_TableNames", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_BaseTableName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_XML", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_DropBaseTableStatement", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_CreateBaseTableStatement", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
             Dim S As String = CType(Properties("Cube_DefinitionXML").Value, String)
             If S = "" Then
@@ -468,7 +468,7 @@ Namespace BusinessObjects
                     Dim Table As Table = VirtualTablesData(CType(Key, Integer))
                     If Not Table Is Nothing AndAlso ColumnDef.IDColumn = "" Then
                         ColumnDef.IDColumn = "InternalID"
-                        Table.Columns.Add(ColumnDef.IDColumn, BW2Global.DataTypeEnum.None)
+                        Table.Columns.Add(ColumnDef.IDColumn, BW2Global.DataTypeEnum.tLong)
                         Dim RC As Integer = Table.RowCount
                         For i As Integer = 0 To RC - 1
                             Table.SetValue(i, ColumnDef.IDColumn, Long.MinValue + RC + i + 1)

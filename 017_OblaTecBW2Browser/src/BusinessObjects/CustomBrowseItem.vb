@@ -21,8 +21,8 @@ Namespace BusinessObjects
         ''' Value holds the result, and Button holds the choice: 1 OK, 0 Cancel, 2 None.
         ''' </summary>
         Private Sub HandleCreatingEvent() Handles MyBase.Creating
-            Me.Properties.Add("Value", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, PropertyInfo.ContentType.Runtime, 0)
-            Me.Properties.Add("Button", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.Runtime, 0)
+            Me.Properties.Add("Value", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Button", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
         Protected Overrides Sub OnControlEvent(ByVal sender As Forms.Control, ByVal e As Forms.ControlEventArg)

@@ -215,7 +215,7 @@ Namespace BusinessObjects
     Public Overrides Sub OnCollectIntelliSenseItems(ispc As IntelliSensePropertyCollector)
       If TypeOf Parent Is Design.EditGridItem Then
         With CType(Parent, Controls.Design.EditGridItem).m_TG
-          If .Container.BusinessItem.BusinessObject.Type <> BusinessObject.BusinessObjectTypeEnum.Report Then
+          If .Container.BusinessItem.BusinessObject.Type <> BusinessObject.ObjectType.Overview Then
             Try
               ispc.Prefix = "Parent."
               .Container.BusinessItem.OnCollectIntelliSenseItems(ispc)

@@ -21,8 +21,8 @@ Friend Class EditPropertyItem
   ''' runs over this array's bound and indexes MappedProperties with it, so both arrays must keep
   ''' the same length and order.
   ''' </summary>
-  Friend Shared MappedPropertyTypes() As BW2Global.DataTypeEnum = {DataTypeEnum.dtBoolean,
-      DataTypeEnum.dtBoolean, DataTypeEnum.dtInteger, DataTypeEnum.dtString}
+  Friend Shared MappedPropertyTypes() As BW2Global.DataTypeEnum = {DataTypeEnum.tBoolean,
+      DataTypeEnum.tBoolean, DataTypeEnum.tInteger, DataTypeEnum.tString}
   Private interactive As IInteractive
 
   Public Sub New()
@@ -71,7 +71,7 @@ Friend Class EditPropertyItem
       tmpListItems = New ListItems(True)
       tmpListItems.Add(PropertyInfo.ContentType.ctNormal, "Normal")
       tmpListItems.Add(PropertyInfo.ContentType.ctPhoneNumber, "PhoneNumber")
-      tmpListItems.Add(PropertyInfo.ContentType.ctMobileNumber, "MobileNumber")
+      tmpListItems.Add(PropertyInfo.ContentType.ctCellPhone, "MobileNumber")
       tmpListItems.Add(PropertyInfo.ContentType.ctFaxNumber, "FaxNumber")
       tmpListItems.Add(PropertyInfo.ContentType.ctPagerNumber, "PagerNumber")
       tmpListItems.Add(PropertyInfo.ContentType.ctEmailAddress, "EmailAddress")
@@ -85,17 +85,17 @@ Friend Class EditPropertyItem
       Me.Properties.Add("DeleteMethod", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
       tmpListItems = New ListItems(True)
       tmpListItems.Add(PropertyInfo.DeleteTypeEnum.NoDelete, "NoDelete")
-      tmpListItems.Add(PropertyInfo.DeleteTypeEnum.CleanSourceProperty, "KillReference")
-      tmpListItems.Add(PropertyInfo.DeleteTypeEnum.DeleteSource, "KillItem")
+      tmpListItems.Add(PropertyInfo.DeleteTypeEnum.KillReference, "KillReference")
+      tmpListItems.Add(PropertyInfo.DeleteTypeEnum.KillItem, "KillItem")
       tmpListItems.Add(PropertyInfo.DeleteTypeEnum.None, "None")
       Me.Properties("DeleteMethod").ListItems = tmpListItems
       ' This default remains when the table has no DeleteMethod column.
       Me.Properties("DeleteMethod").Value = PropertyInfo.DeleteTypeEnum.NoDelete
       Me.Properties.Add("Editable", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
       tmpListItems = New ListItems(True)
-      tmpListItems.Add(PropertyInfo.EditableTypeEnum.Always, "Always")
-      tmpListItems.Add(PropertyInfo.EditableTypeEnum.OnCreate, "OnCreate")
-      tmpListItems.Add(PropertyInfo.EditableTypeEnum.ReadOnly, "ReadOnly")
+      tmpListItems.Add(PropertyInfo.Editable.Always, "Always")
+      tmpListItems.Add(PropertyInfo.Editable.OnCreate, "OnCreate")
+      tmpListItems.Add(PropertyInfo.Editable.ReadOnly, "ReadOnly")
       Me.Properties("Editable").ListItems = tmpListItems
 
       Me.Menus.Add("AddListItem", "AddListItem", "new", "TTTAddListItem")
@@ -160,8 +160,8 @@ Friend Class EditPropertyItem
   Private Sub AddListItemsFields()
     Dim tb As Tools.Table
     tb = Me.m_tbListItems
-    tb.Columns.Add("Key", BW2Global.DataTypeEnum.dtString)
-    tb.Columns.Add("CaptionKey", BW2Global.DataTypeEnum.dtString)
+    tb.Columns.Add("Key", BW2Global.DataTypeEnum.tString)
+    tb.Columns.Add("CaptionKey", BW2Global.DataTypeEnum.tString)
   End Sub
   Friend Property IsStreamProp() As Boolean
     Get
@@ -287,9 +287,9 @@ Friend Class EditPropertyItem
         ' The columns are added to the whole table, so the later reads and writes of these names
         ' find them. A newly added ListStrict column is filled with True for every row, matching
         ' the property default, so existing definitions stay strict.
-        If Not Me.m_tb.Columns("ListItems") Then Me.m_tb.Columns.Add("ListItems", BW2Global.DataTypeEnum.dtBinary)
+        If Not Me.m_tb.Columns("ListItems") Then Me.m_tb.Columns.Add("ListItems", BW2Global.DataTypeEnum.tByteArray)
         If Not Me.m_tb.Columns("ListStrict") Then
-          Me.m_tb.Columns.Add("ListStrict", BW2Global.DataTypeEnum.dtBoolean)
+          Me.m_tb.Columns.Add("ListStrict", BW2Global.DataTypeEnum.tBoolean)
           ' Setze ListStrict auf True.
           For iProp = 0 To Me.m_tb.RowCount - 1
             Me.m_tb.SetValue(iProp, "ListStrict", True)
@@ -312,7 +312,7 @@ Friend Class EditPropertyItem
             br.Close()
             ms.Close()
             If Not Me.m_tbListItems.Columns("CaptionKey") Then
-              Me.m_tbListItems.Columns.Add("CaptionKey", BW2Global.DataTypeEnum.dtString)
+              Me.m_tbListItems.Columns.Add("CaptionKey", BW2Global.DataTypeEnum.tString)
             End If
           End If
 
@@ -326,7 +326,7 @@ Friend Class EditPropertyItem
         If Me.m_tb.Columns("Editable") Then
           Me.Properties("Editable").Value = Me.m_tb.GetValue("Editable")
         Else
-          Me.Properties("Editable").Value = PropertyInfo.EditableTypeEnum.Always
+          Me.Properties("Editable").Value = PropertyInfo.Editable.Always
         End If
         If Me.m_tb.Columns("RegularExpression") Then
           Me.Properties("RegularExpression").Value = Me.m_tb.GetValue("RegularExpression")
@@ -581,7 +581,7 @@ Friend Class EditPropertyItem
     ' Some columns are created when missing and always written; others are written only if the
     ' table already has them. DBDefault is never written back.
     If Not Me.m_tb.Columns("ContentType") Then
-      Me.m_tb.Columns.Add("ContentType", BW2Global.DataTypeEnum.dtInteger)
+      Me.m_tb.Columns.Add("ContentType", BW2Global.DataTypeEnum.tInteger)
     End If
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "ContentType", Me.Properties("ContentType").Value)
     If Me.m_tb.Columns("Datatype") Then
@@ -624,18 +624,18 @@ Friend Class EditPropertyItem
     If Me.m_tb.Columns("ListStrict") Then
       Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "ListStrict", Me.Properties("ListStrict").Value)
     End If
-    If Not Me.m_tb.Columns("DeleteMethod") Then Me.m_tb.Columns.Add("DeleteMethod", BW2Global.DataTypeEnum.dtInteger)
+    If Not Me.m_tb.Columns("DeleteMethod") Then Me.m_tb.Columns.Add("DeleteMethod", BW2Global.DataTypeEnum.tInteger)
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "DeleteMethod", Me.Properties("DeleteMethod").Value)
 
-    If Not Me.m_tb.Columns("Editable") Then Me.m_tb.Columns.Add("Editable", BW2Global.DataTypeEnum.dtInteger)
+    If Not Me.m_tb.Columns("Editable") Then Me.m_tb.Columns.Add("Editable", BW2Global.DataTypeEnum.tInteger)
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "Editable", Me.Properties("Editable").Value)
-    If Not Me.m_tb.Columns("RegularExpression") Then Me.m_tb.Columns.Add("RegularExpression", BW2Global.DataTypeEnum.dtString)
+    If Not Me.m_tb.Columns("RegularExpression") Then Me.m_tb.Columns.Add("RegularExpression", BW2Global.DataTypeEnum.tString)
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "RegularExpression", Me.Properties("RegularExpression").Value)
-    If Not Me.m_tb.Columns("TriggerPrecondition") Then Me.m_tb.Columns.Add("TriggerPrecondition", BW2Global.DataTypeEnum.dtString)
+    If Not Me.m_tb.Columns("TriggerPrecondition") Then Me.m_tb.Columns.Add("TriggerPrecondition", BW2Global.DataTypeEnum.tString)
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "TriggerPrecondition", Me.Properties("TriggerPrecondition").Value)
-    If Not Me.m_tb.Columns("TriggerStatement") Then Me.m_tb.Columns.Add("TriggerStatement", BW2Global.DataTypeEnum.dtString)
+    If Not Me.m_tb.Columns("TriggerStatement") Then Me.m_tb.Columns.Add("TriggerStatement", BW2Global.DataTypeEnum.tString)
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "TriggerStatement", Me.Properties("TriggerStatement").Value)
-    If Not Me.m_tb.Columns("TriggerEveryTime") Then Me.m_tb.Columns.Add("TriggerEveryTime", BW2Global.DataTypeEnum.dtInteger)
+    If Not Me.m_tb.Columns("TriggerEveryTime") Then Me.m_tb.Columns.Add("TriggerEveryTime", BW2Global.DataTypeEnum.tInteger)
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "TriggerEveryTime", Me.Properties("TriggerEveryTime").Value)
 
     If Me.m_tb.Columns("UniqueStatement") Then
@@ -668,9 +668,9 @@ Friend Class EditPropertyItem
     If Me.m_tb.Columns("AllowNull") Then
       Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "AllowNull", Me.Properties("AllowNull").Value)
     End If
-    If Not Me.m_tb.Columns("RequiresValue") Then Me.m_tb.Columns.Add("RequiresValue", BW2Global.DataTypeEnum.dtBoolean)
+    If Not Me.m_tb.Columns("RequiresValue") Then Me.m_tb.Columns.Add("RequiresValue", BW2Global.DataTypeEnum.tBoolean)
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "RequiresValue", Me.Properties("RequiresValue").Value)
-    If Not Me.m_tb.Columns("RecommendedValue") Then Me.m_tb.Columns.Add("RecommendedValue", BW2Global.DataTypeEnum.dtBoolean)
+    If Not Me.m_tb.Columns("RecommendedValue") Then Me.m_tb.Columns.Add("RecommendedValue", BW2Global.DataTypeEnum.tBoolean)
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "RecommendedValue", Me.Properties("RecommendedValue").Value)
 
     If Me.m_tb.Columns("UpdateParentBOProperty") Then
@@ -680,7 +680,7 @@ Friend Class EditPropertyItem
       Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "UpdateParentUpdateProperty", Me.Properties("UpdateParentUpdateProperty").Value)
     End If
 
-    If Not Me.m_tb.Columns("ValidationRuleRecommendedSQL") Then Me.m_tb.Columns.Add("ValidationRuleRecommendedSQL", BW2Global.DataTypeEnum.dtString)
+    If Not Me.m_tb.Columns("ValidationRuleRecommendedSQL") Then Me.m_tb.Columns.Add("ValidationRuleRecommendedSQL", BW2Global.DataTypeEnum.tString)
     Me.m_tb.SetValue(Me.m_tb.CurrentRowIndex, "ValidationRuleRecommendedSQL", Me.Properties("ValidationRuleRecommendedSQL").Value)
 
     For iMapProp = 0 To MappedProperties.GetUpperBound(0)
@@ -761,11 +761,11 @@ Friend Class EditPropertyItem
       End If
     Catch
     End Try
-    DirectCast(Me.Host("RTFBrowseRestriction"), RichTextFormatBox).ContainsSQL = True
-    DirectCast(Me.Host("RTFRecommendedBrowseRestriction"), RichTextFormatBox).ContainsSQL = True
-    DirectCast(Me.Host("RTFDefaultValue"), RichTextFormatBox).ContainsSQL = True
+    Me.Host("RTFBrowseRestriction").ContainsSQL = True
+    Me.Host("RTFRecommendedBrowseRestriction").ContainsSQL = True
+    Me.Host("RTFDefaultValue").ContainsSQL = True
     Try
-      DirectCast(Me.Host("InputSQLCalculation"), RichTextFormatBox).ContainsSQL = True
+      Me.Host("InputSQLCalculation").ContainsSQL = True
     Catch
     End Try
     Try

@@ -105,7 +105,7 @@ Namespace BusinessObjects
 		End Sub
 
 		Protected Overrides Sub OnLayout()
-			DirectCast(Host.Item("ListRoles"), Tools.List).Value = m_List
+			DirectCast(Host.Control("ListRoles"), Tools.List).Value = m_List
 		End Sub
 
 		''' <summary>

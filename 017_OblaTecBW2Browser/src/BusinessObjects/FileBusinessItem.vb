@@ -16,8 +16,8 @@ Public Class FileBusinessItem
     End Sub
     Protected Overrides Sub OnFillDefaultValues(props As Hashtable)
 
-        Properties.Add("File_Data", BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, True, PropertyInfo.ContentType.Text, 0)
-        Properties.Add("File_Hashcode", BusinessProperty.BusinessPropertyDataTypeEnum.tBinary, True, PropertyInfo.ContentType.Text, 0)
+        Properties.Add("File_Data", BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, True, PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("File_Hashcode", BusinessProperty.BusinessPropertyDataTypeEnum.tBinary, True, PropertyInfo.ContentType.ctNormal, 0)
 
     End Sub
 
@@ -132,11 +132,11 @@ Public Class FileBusinessItem
             If attachmentCountHasBeenIncreased Then
                 With boi
                     If .AllowServerEventsCreateUpdateDelete Then
-                        Portal.PostServerEvent(dbs, ServerEventEnum.RecordChanged, itemID, .ID, Portal.User.ID, Long.MaxValue,
+                        Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, itemID, .ID, Portal.User.ID, Long.MaxValue,
                                                             "", "")
                     Else
                         'Das Trace ist hier kein Fehler:
-                        Portal.PostLocalServerEvent(dbs, ServerEventEnum.RecordChanged, itemID, .ID, Portal.User.ID, Long.MaxValue,
+                        Portal.PostLocalServerEvent(dbs, ServerEventEnum.UpdateEvent, itemID, .ID, Portal.User.ID, Long.MaxValue,
                                                             "", "") '<- Trace
                     End If
                 End With

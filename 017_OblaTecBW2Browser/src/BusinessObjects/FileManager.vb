@@ -6,7 +6,7 @@ Namespace BusinessObjects
 ''' Keeps the local cache index read from files.info under the user path, and the blocking level of
 ''' each file extension as loaded from the database.
 ''' </summary>
-Public Class FileManager
+Partial Public Class FileManager
 
     Private _attachmentManager As AttachmentManager
     Public Property AttachmentManager As AttachmentManager

@@ -321,7 +321,7 @@ Namespace BusinessObjects
                 Else
                     ' The record is opened only for reading values. AddObjectActions closes it
                     ' once all actions are built.
-                    bitem = portal.OpenItem(ID, BusinessItem.OpenStyle.OpenForPickListOnly, BOInfo)
+                    bitem = portal.OpenItem(ID, BusinessItem.OpenStyle.OpenReadOnly, BOInfo)
                 End If
             End If
 
@@ -417,7 +417,7 @@ Namespace BusinessObjects
                 If anItem.ProvidesItemData(ID) Then
                     bitem = DirectCast(anItem, BusinessItem)
                 Else
-                    bitem = portal.OpenItem(ID, BusinessItem.OpenStyle.OpenForPickListOnly, BOInfo)
+                    bitem = portal.OpenItem(ID, BusinessItem.OpenStyle.OpenReadOnly, BOInfo)
                 End If
             End If
 
@@ -720,7 +720,7 @@ Namespace BusinessObjects
             <DebuggerStepThrough()> _
             Public Function IsExecutable() As Boolean
                 ' Protection is checked against the owning record.
-                Return Not Me.m_Info.IsProtected(Me.m_Actions.m_BItem)
+                Return Not Me.m_Info.Protected(Me.m_Actions.m_BItem)
             End Function
 
             Private Sub m_MenuItem_OnClick(ByVal sender As MenuItem, ByVal Button As MouseButtons) Handles m_MenuItem.OnClick
@@ -768,7 +768,7 @@ Namespace BusinessObjects
                 ' throws.
                 If Me.m_Actions.m_BItem.InvalidDefinition Then Return Nothing
 
-                If Me.m_Info.IsProtected(Me.m_Actions.m_BItem) Then Throw New System.Exception("action is protected")
+                If Me.m_Info.Protected(Me.m_Actions.m_BItem) Then Throw New System.Exception("action is protected")
                 Dim bc As Portal = Me.m_Actions.m_BItem.Portal
                 Dim t As DateTime = New DateTime()
                 Dim title As String = ""
@@ -1016,7 +1016,7 @@ Namespace BusinessObjects
                                 End If
                             End If
                         Case ActionInfo.ActionType.AddAttachment
-                            m_Actions.m_BItem.AddAttachment()
+                            m_Actions.m_BItem.AddAttachment(True)
                             ' siehe module clsPropertyListSel procedure CheckListItemToProperty
                         Case ActionInfo.ActionType.PropertyChange
                             ' A key of the form "PropertyChanged:<name>:<value>" preselects the

@@ -21,8 +21,8 @@ Namespace BusinessObjects
 
             ' Picture must stay the first column, because OnControlEvent reads the chosen name by
             ' index 0.
-            m_tb.Columns.Add("Picture", DataTypeEnum.String)
-            m_tb.Columns.Add("BusinessSolutionGUID", DataTypeEnum.Guid)
+            m_tb.Columns.Add("Picture", DataTypeEnum.tString)
+            m_tb.Columns.Add("BusinessSolutionGUID", DataTypeEnum.tUniqueID)
 
             For Each entry In Portal.Images.GetImageNames
                 m_tb.Rows.Add(1)

@@ -444,11 +444,11 @@ Namespace BusinessObjects
                             ' at least as long as IDs.
                             Dim items = (From i In Enumerable.Range(0, IDs.Length)
                                          Select New Nortavex.ObjectModel.ItemUniqueId(IDs(i), BOIDs(i))).ToList
-                            Nortavex.ContainerFactory.GetItem(Of Nortavex.Services.ISetPropertyValueService)(Nothing).ChangePropertyAsBackgroundProcess(items, Me)
+                            Nortavex.ContainerFactory.GetItem(Of OblaTec.BW2Browser.ISetPropertyValueService)(Nothing).ChangePropertyAsBackgroundProcess(items, Me)
                         ElseIf Me.Key.StartsWith("itemrelation", StringComparison.InvariantCultureIgnoreCase) Then
-                            Nortavex.ContainerFactory.GetItem(Of Nortavex.Services.IManageRelationService)(Nothing).ItemRelationActionInvoke(Me)
+                            Nortavex.ContainerFactory.GetItem(Of OblaTec.BW2Browser.IManageRelationService)(Nothing).ItemRelationActionInvoke(Me)
                         ElseIf Me.Key.StartsWith("invokereport", StringComparison.InvariantCultureIgnoreCase) Then
-                            Nortavex.ContainerFactory.GetItem(Of Nortavex.Services.IReportActionService)(Nothing).InvokeReportAction(Me.m_ItemID, Me.m_boi, Me)
+                            Nortavex.ContainerFactory.GetItem(Of OblaTec.BW2Browser.IReportActionService)(Nothing).InvokeReportAction(Me.m_ItemID, Me.m_boi, Me)
                         ElseIf m_SharedActions?.IsMultiselect Then
                             ' cnt starts at the number of selected IDs and drops by one for each
                             ' item whose action completes. Anything left above zero after the loop

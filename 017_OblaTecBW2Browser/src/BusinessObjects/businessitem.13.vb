@@ -82,7 +82,7 @@ Namespace BusinessObjects
 		End Sub
 
 		Protected Overridable Overloads Sub OnEnterEditmode()
-			SetBackGroundEditItem(OpenItem(m_BusinessObjectInfo.ID, OpenStyle.HideInBackGround, Nothing))
+			SetBackGroundEditItem(OpenItem(m_BusinessObjectInfo.ID, OpenStyle.Normal, boi:=Nothing))
 		End Sub
 
 		''' <summary>
@@ -136,13 +136,13 @@ Namespace BusinessObjects
 			m_Properties(name).ManagedValue = value
 		End Sub
 
-		Public ReadOnly Property Host() As Orm.FormHost
+		Public ReadOnly Property Host() As Orm.FormHost Implements IControlDataProvider.Host
 			<System.Diagnostics.DebuggerStepThrough()> Get
 				Return m_Host
 			End Get
 		End Property
 
-		Public ReadOnly Property ID() As Int64
+		Public ReadOnly Property ID() As Int64 Implements IControlDataProvider.ID
 			<System.Diagnostics.DebuggerStepThrough()> Get
 				Return m_ID
 			End Get
@@ -193,35 +193,35 @@ Namespace BusinessObjects
 
 #End Region
 
-		Public ReadOnly Property Menus() As Tools.Menus
+		Public ReadOnly Property Menus() As Tools.Menus Implements IControlDataProvider.Menus
 			<System.Diagnostics.DebuggerStepThrough()> Get
 				Return m_Menus
 			End Get
 		End Property
 
-		Public ReadOnly Property Portal() As Portal
+		Public ReadOnly Property Portal() As Portal Implements IControlDataProvider.Portal
 			<System.Diagnostics.DebuggerStepThrough()> Get
 				Return m_Portal
 			End Get
 		End Property
 
-		Protected ReadOnly Property Enabled() As Boolean
+		Protected ReadOnly Property Enabled() As Boolean Implements IControlDataProvider.Enabled
 			<System.Diagnostics.DebuggerStepThrough()> Get
 				Return Not InvalidDefinition
 			End Get
 		End Property
 
-		Public Function ProvidesItemData(ByVal id As Int64) As Boolean
+		Public Function ProvidesItemData(ByVal id As Int64) As Boolean Implements IControlDataProvider.ProvidesItemData
 			Return (Me.ID = id)
 		End Function
 
-		Public ReadOnly Property CurrentStyle() As Forms.Style
+		Public ReadOnly Property CurrentStyle() As Forms.Style Implements IControlDataProvider.CurrentStyle
 			Get
 				Return Me.Application.CurrentStyle
 			End Get
 		End Property
 
-		Public ReadOnly Property UserSettings() As IUserSetting
+		Public ReadOnly Property UserSettings() As IUserSetting Implements IControlDataProvider.UserSettings
 			<System.Diagnostics.DebuggerStepThrough()> Get
 				' Only for this business object GUID with a BrowseItem parent are the parent's
 				' layout settings returned instead of the item's own.
@@ -399,7 +399,7 @@ Namespace BusinessObjects
 			ms.Close()
 			' The whole plain payload is encrypted with compression and a CRC before anything is
 			' written to the file.
-			d = (New CryptoProvider()).Encrypt(d, "Export/Import", EncryptionMethod.Compact, CompressionMethod.Compress, MessageAuthenticationMethod.CRC)
+			d = (New CryptoProvider()).Encrypt(d, "Export/Import", EncryptionMethod.AES128, CompressionMethod.DeflateCompression, MessageAuthenticationMethod.HmacSha256)
 
 			fs.Write(d, 0, d.Length)
 			fs.Close()
@@ -452,7 +452,7 @@ Namespace BusinessObjects
 				prop = DirectCast(et.Value, BusinessProperty)
 				Select Case prop.DataType
 					Case BusinessProperty.BusinessPropertyDataTypeEnum.tID
-						Tbl.Columns.Add(prop.Name, DataTypeEnum.Int64)
+						Tbl.Columns.Add(prop.Name, DataTypeEnum.tLong)
 						IDProps.Add(prop.Name, prop)
 					Case Else
 						Tbl.Columns.Add(prop.Name, DatatypeFromPropertyType(prop.DataType))
@@ -534,7 +534,7 @@ Namespace BusinessObjects
 				If Not prop.Name.StartsWith("Item_") AndAlso Not prop.AddedByCode AndAlso Not prop.m_Info.PropertyType = PropertyInfo.PropertyTypeEnum.ID AndAlso Not prop.m_Info.PropertyType = PropertyInfo.PropertyTypeEnum.BOID Then
 					Select Case prop.DataType
 						Case BusinessProperty.BusinessPropertyDataTypeEnum.tID
-							Tbl.Columns.Add(prop.Name, DataTypeEnum.Int32)
+							Tbl.Columns.Add(prop.Name, DataTypeEnum.tInteger)
 							Tbl.SetValue(0, prop.Name, prop.Value)
 						Case Else
 							If Not Portal.ConfigurationInfo.IsDBManagedColumn(prop.Name) Then
@@ -559,17 +559,17 @@ Namespace BusinessObjects
 		Public Shared Function DatatypeFromPropertyType(ByVal d As BusinessProperty.BusinessPropertyDataTypeEnum) As DataTypeEnum
 			Select Case d
 				Case BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean
-					Return (DataTypeEnum.Boolean)
+					Return (DataTypeEnum.tBoolean)
 				Case BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, BusinessProperty.BusinessPropertyDataTypeEnum.tBinary
-					Return (DataTypeEnum.ByteArray)
+					Return (DataTypeEnum.tByteArray)
 				Case BusinessProperty.BusinessPropertyDataTypeEnum.tDate
-					Return (DataTypeEnum.DateTime)
+					Return (DataTypeEnum.tDate)
 				Case BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal
-					Return (DataTypeEnum.Double)
+					Return (DataTypeEnum.tDouble)
 				Case BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, BusinessProperty.BusinessPropertyDataTypeEnum.tID
-					Return (DataTypeEnum.Int32)
+					Return (DataTypeEnum.tInteger)
 				Case Else
-					Return (DataTypeEnum.String)
+					Return (DataTypeEnum.tString)
 			End Select
 		End Function
 

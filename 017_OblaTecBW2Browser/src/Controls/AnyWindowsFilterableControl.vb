@@ -374,7 +374,7 @@ Public Class AnyWindowsFilterableControl
 
     End Sub
 
-    Public Property FilterSQL As String Implements IFilterable.FilterSQL
+    Public Property FilterSQL As String
         Get
 
             Return Me.m_FilterSQL

@@ -39,7 +39,7 @@ Namespace Controls
         ''' (when there is a host), then the container, bar and item positions, from the cursor
         ''' position in the box's client coordinates.
         ''' </summary>
-        Friend ReadOnly Property XToClient(ByVal CursorPosition As Point) As Integer
+        Default Friend ReadOnly Property XToClient(ByVal CursorPosition As Point) As Integer
             Get
                 Dim X As Integer
                 X = m_Bar.Container.Box.PointToClient(Cursor.Position).X
@@ -284,7 +284,7 @@ PostDrawBackground:
                 If Item.m_CurrentCaption <> "" Then
                     ' The overlay is drawn after the icon so it lands on top. It is left-aligned
                     ' beside captions and centred when there is no caption.
-                    Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(ItemMeasurement.Padding.Left, 0, Size.Width - Width, Size.Height), State, Item.m_CurrentCaption, PictureKey, New TextRenderInfo(TextAlignment.Left, TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
+                    Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(ItemMeasurement.Padding.Left, 0, Size.Width - Width, Size.Height), State, Item.m_CurrentCaption, PictureKey, New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
                     If Item.PictureKeyOverlay <> "" Then
                         Select Case Item.PictureKeyOverlay
                             Case Else
@@ -401,7 +401,7 @@ PostDrawBackground:
             ' Only the Xml export type writes anything. m_DrawCaption is passed along so the
             ' caption choice is kept.
             Select Case Context.Type
-                Case ExportContext.ExportType.Xml : Item.ExportLayout(tw, Context, m_DrawCaption)
+                Case ExportContext.ExportType.Web : Item.ExportLayout(tw, Context, m_DrawCaption)
             End Select
         End Sub
         Public Overridable Sub ExportLayout(ByVal tw As XmlTextWriter, ByVal Context As ExportContext)
@@ -490,7 +490,7 @@ PostDrawBackground:
             ' Only horizontal items are painted. The state is passed as 0, so no highlight is ever
             ' shown.
             If Not Vertical Then
-                Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(0, 0, Size.Width, Size.Height), 0, Item.CurrentCaption, PictureKey, New TextRenderInfo(CType(Item, InfoMenuItem).Alignment, TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
+                Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(0, 0, Size.Width, Size.Height), 0, Item.CurrentCaption, PictureKey, New TextRenderInfo(CType(CType(Item, InfoMenuItem).Alignment, Global.OblaTec.BW2Browser.Skin.TextAlignment), Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
             End If
         End Sub
 

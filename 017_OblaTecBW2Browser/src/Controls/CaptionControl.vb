@@ -513,7 +513,7 @@ Namespace Controls
                         b.Properties("Translation_BusinessObject_Guid").Value = BusinessObjectGUID
                         b.Properties("Translation_Type").Value = m_DefaultType
                     Else
-                        b = Container.BusinessItem.OpenItem(m_TranslationID, BusinessItem.OpenStyle.Normal, Nothing)
+                        b = Container.BusinessItem.OpenItem(m_TranslationID, BusinessItem.OpenStyle.Normal, boi:=Nothing)
                     End If
                     Try
                         ' The item is still read after the dialog closes. The flag is set only for
@@ -788,7 +788,7 @@ Namespace Controls
             With m_Controls(m_Controls.GetUpperBound(0))
                 ' The control's GUID is part of the name, so property names stay unique across
                 ' several instances on one form.
-                .Prop = New BusinessProperty("CaptionControl_" & GUID & "_" & Caption, BusinessProperty.BusinessPropertyDataTypeEnum.tString, Container.BusinessItem, Nothing, Infos.PropertyInfo.ContentType.Normal)
+                .Prop = New BusinessProperty("CaptionControl_" & GUID & "_" & Caption, BusinessProperty.BusinessPropertyDataTypeEnum.tString, Container.BusinessItem, Nothing, Infos.PropertyInfo.ContentType.ctNormal)
                 .Control = CType(Me.Application.Controls.CreateInstance("InputControl", Me), InputControl)
                 .Control.Name = "_" & System.Guid.NewGuid.ToString
                 .Control.Enabled = Enabled

@@ -129,7 +129,7 @@ Partial Public Class Chart
 		Private m_FontSize As Integer = 10
 		Friend m_FontStyle As FontStyle = FontStyle.Regular
 		Private m_FontName As String = "Arial"
-		Friend m_Brush As Drawing.Brushes
+		Friend m_Brush As System.Drawing.Brushes
 		Public Sub New(Chart As Chart)
 			m_Chart = Chart
 		End Sub
@@ -251,16 +251,16 @@ Partial Public Class Chart
 			Return Index
 		End Function
 
-		Friend Sub AddToRoot(Key As String, Value As Object, FormattedValue As String, SortKey As Object, Optional SortDataType As DataTypeEnum = DataTypeEnum.StringType)
+		Friend Sub AddToRoot(Key As String, Value As Object, FormattedValue As String, SortKey As Object, Optional SortDataType As DataTypeEnum = DataTypeEnum.tString)
 			Add(0, Key, Value, FormattedValue, SortKey, Key, False, SortDataType)
 		End Sub
 
-		Friend Sub Add(Parent As String, Key As String, Value As Object, FormattedValue As String, SortKey As Object, Caption As String, Optional SortDescending As Boolean = False, Optional SortDataType As DataTypeEnum = DataTypeEnum.StringType)
+		Friend Sub Add(Parent As String, Key As String, Value As Object, FormattedValue As String, SortKey As Object, Caption As String, Optional SortDescending As Boolean = False, Optional SortDataType As DataTypeEnum = DataTypeEnum.tString)
 			' Hashtable returns Nothing for an unknown key, and CInt(Nothing) is 0. So an unknown
 			' Parent attaches the node to the root instead of failing.
 			Add(CInt(m_Keys.Item(Parent)), Key, Value, FormattedValue, SortKey, Caption, SortDescending, SortDataType)
 		End Sub
-		Friend Sub Add(ParentIndex As Integer, Key As String, Value As Object, FormattedValue As String, SortKey As Object, Caption As String, Optional SortDescending As Boolean = False, Optional SortDataType As DataTypeEnum = DataTypeEnum.StringType)
+		Friend Sub Add(ParentIndex As Integer, Key As String, Value As Object, FormattedValue As String, SortKey As Object, Caption As String, Optional SortDescending As Boolean = False, Optional SortDataType As DataTypeEnum = DataTypeEnum.tString)
 			Dim NodeIndex As Integer = AddNode()
 			' AddToChildren must run first. It sets m_Level and raises m_MaxLevel, and the
 			' SortDataType and SortSign setters below need both to index and size the per-level
@@ -344,19 +344,19 @@ Partial Public Class Chart
 			End Get
 		End Property
 
-		Default Friend ReadOnly Property KeyExists(Key As String) As Boolean
+		Friend ReadOnly Property KeyExists(Key As String) As Boolean
 			Get
 				Return m_Keys.ContainsKey(Key)
 			End Get
 		End Property
 
-		Friend ReadOnly Property Item(Index As Integer) As Node
+		Default Friend ReadOnly Property Item(Index As Integer) As Node
 			Get
 				Return m_Nodes(Index)
 			End Get
 		End Property
 
-		Friend ReadOnly Property Item(Key As String) As Node
+		Default Friend ReadOnly Property Item(Key As String) As Node
 			Get
 				Return Item(CInt(m_Keys.Item(Key)))
 			End Get
@@ -387,6 +387,12 @@ Partial Public Class Chart
 		''' one parent, DataPosition 1 gives count 1 after L0 (not &gt; 1), then 2 after L1, so L1's
 		''' index is returned.
 		''' </summary>
+		Friend Function GetDataNodeIndex(DataPosition As Integer) As Integer
+			' Leaves are counted from the root; -1 when there are not that many leaves.
+			Dim Found As Boolean = False
+			Dim Result As Integer = GetDataNodeIndex(DataPosition, 0, 0, Found)
+			Return If(Found, Result, -1)
+		End Function
 		Friend Function GetDataNodeIndex(DataPosition As Integer, NodeIndex As Integer, DataPositionCount As Integer, ByRef Found As Boolean) As Integer
 			With m_Nodes(NodeIndex)
 				If .m_ChildCount > 0 Then
@@ -513,7 +519,7 @@ Partial Public Class Chart
 			Dim LevelSortDesc As Boolean = m_LevelSortDescs(m_Nodes(CInt(y)).m_Level - 1)
 			Dim LevelDataType As DataTypeEnum = m_LevelDataTypes(m_Nodes(CInt(x)).m_Level - 1)
 			Select Case LevelDataType
-				Case DataTypeEnum.BooleanType
+				Case DataTypeEnum.tBoolean
 					Dim X_BooleanValue As Boolean = CBool(X_SortKey)
 					Dim Y_BooleanValue As Boolean = CBool(Y_SortKey)
 					If LevelSortDesc Then
@@ -521,7 +527,7 @@ Partial Public Class Chart
 					Else
 						Return Comparer.Default.Compare(X_BooleanValue, Y_BooleanValue)
 					End If
-				Case DataTypeEnum.StringType, DataTypeEnum.ExternalList, DataTypeEnum.JoinValue
+				Case DataTypeEnum.tString, DataTypeEnum.tUniqueID, DataTypeEnum.tUniqueID
 					Dim x_StringValue As String = CStr(X_SortKey)
 					Dim y_StringValue As String = CStr(Y_SortKey)
 					If LevelSortDesc Then
@@ -529,7 +535,7 @@ Partial Public Class Chart
 					Else
 						Return String.Compare(x_StringValue, y_StringValue, True)
 					End If
-				Case DataTypeEnum.IntegerType, DataTypeEnum.NumericType, DataTypeEnum.UnsignedIntegerType, DataTypeEnum.UnsignedLongType, DataTypeEnum.UnsignedNumericType
+				Case DataTypeEnum.tInteger, DataTypeEnum.tDecimal, DataTypeEnum.tInteger, DataTypeEnum.tLong, DataTypeEnum.tDecimal
 					Dim x_DecimalValue As Decimal = CDec(X_SortKey)
 					Dim y_DecimalValue As Decimal = CDec(Y_SortKey)
 					If LevelSortDesc Then
@@ -537,7 +543,7 @@ Partial Public Class Chart
 					Else
 						Return Decimal.Compare(x_DecimalValue, y_DecimalValue)
 					End If
-				Case DataTypeEnum.DateType
+				Case DataTypeEnum.tDate
 					Dim X_DateValue As Date = CDate(X_SortKey)
 					Dim Y_DateValue As Date = CDate(Y_SortKey)
 					If LevelSortDesc Then
@@ -545,7 +551,7 @@ Partial Public Class Chart
 					Else
 						Return Date.Compare(X_DateValue, Y_DateValue)
 					End If
-				Case DataTypeEnum.EnumType
+				Case DataTypeEnum.tByte
 					Dim X_ByteValue As Byte = CByte(X_SortKey)
 					Dim Y_ByteValue As Byte = CByte(Y_SortKey)
 					If LevelSortDesc Then
@@ -564,7 +570,7 @@ Partial Public Class Chart
 				If Level >= 0 AndAlso Level <= m_LevelDataTypes.GetUpperBound(0) Then
 					Return m_LevelDataTypes(Level)
 				Else
-					Return DataTypeEnum.StringType
+					Return DataTypeEnum.tString
 				End If
 			End Get
 			Set(value As DataTypeEnum)
@@ -696,7 +702,7 @@ Partial Public Class Chart
 		End Property
 		Public Property Source_BOID() As Long
 			Get
-				Return CLng(Me.Item("SourceBOID"))
+				Return CLng(Me.Argument("SourceBOID"))
 			End Get
 			Set(value As Long)
 				Me("SourceBOID") = value
@@ -704,7 +710,7 @@ Partial Public Class Chart
 		End Property
 		Public Property Source_ParentID() As Long
 			Get
-				Return CLng(Me.Item("SourceParentID"))
+				Return CLng(Me.Argument("SourceParentID"))
 			End Get
 			Set(value As Long)
 				Me("SourceParentID") = value
@@ -712,7 +718,7 @@ Partial Public Class Chart
 		End Property
 		Public Property SourcePrevious_ID() As Long
 			Get
-				Return CLng(Me.Item("SourcePreviousID"))
+				Return CLng(Me.Argument("SourcePreviousID"))
 			End Get
 			Set(value As Long)
 				Me("SourcePreviousID") = value
@@ -720,7 +726,7 @@ Partial Public Class Chart
 		End Property
 		Public Property SourcePrevious_BOID() As Long
 			Get
-				Return CLng(Me.Item("SourcePreviousBOID"))
+				Return CLng(Me.Argument("SourcePreviousBOID"))
 			End Get
 			Set(value As Long)
 				Me("SourcePreviousBOID") = value
@@ -728,7 +734,7 @@ Partial Public Class Chart
 		End Property
 		Public Property SourceNext_ID() As Long
 			Get
-				Return CLng(Me.Item("SourceNextID"))
+				Return CLng(Me.Argument("SourceNextID"))
 			End Get
 			Set(value As Long)
 				Me("SourceNextID") = value
@@ -736,7 +742,7 @@ Partial Public Class Chart
 		End Property
 		Public Property SourceNext_BOID() As Long
 			Get
-				Return CLng(Me.Item("SourceNextBOID"))
+				Return CLng(Me.Argument("SourceNextBOID"))
 			End Get
 			Set(value As Long)
 				Me("SourceNextBOID") = value
@@ -744,10 +750,10 @@ Partial Public Class Chart
 		End Property
 		Public Property [Return]() As Boolean
 			Get
-				Return CBool(Me.Item("Return"))
+				Return CBool(Me.Argument("Return"))
 			End Get
 			Set(value As Boolean)
-				Me.Item("Return") = value
+				Me.Argument("Return") = value
 			End Set
 		End Property
 		Public Sub New()
@@ -762,7 +768,7 @@ Partial Public Class Chart
 		End Sub
 		Public Property StartDate As Date
 			Get
-				Return CDate(Me.Item("StartDate"))
+				Return CDate(Me.Argument("StartDate"))
 			End Get
 			Set(value As Date)
 				Me("StartDate") = value
@@ -770,7 +776,7 @@ Partial Public Class Chart
 		End Property
 		Public Property Style As Style
 			Get
-				Return CType(Me.Item("Style"), Style)
+				Return CType(Me.Argument("Style"), Style)
 			End Get
 			Set(value As Style)
 				Me("Style") = value
@@ -778,7 +784,7 @@ Partial Public Class Chart
 		End Property
 		Public Property TimeAxisType As ChartAxes.Axis.X.Type
 			Get
-				Return CType(Me.Item("TimeAxisType"), ChartAxes.Axis.X.Type)
+				Return CType(Me.Argument("TimeAxisType"), ChartAxes.Axis.X.Type)
 			End Get
 			Set(value As ChartAxes.Axis.X.Type)
 				Me("TimeAxisType") = value

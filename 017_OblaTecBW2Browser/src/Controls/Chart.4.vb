@@ -12,8 +12,12 @@ Namespace Controls
     Inherits Forms.Control
     Implements Forms.IFilterableControl
 
+    ' These fields are declared in Chart.vb, with their initial values; this repeat of them is
+    ' left out of the build.
+#If CHART_FIELDS_REPEATED Then
     Friend m_TBHidePageSeries As Boolean, m_TBHidePageAxis As Boolean, m_TBHidePageCommon As Boolean,
       m_TBHideSubContainerColorPalette As Boolean, m_TBHideSubContainerRenderer As Boolean
+#End If
 
     ''' <summary>
     ''' Y is treated as the linear axis and X as the time axis. Edit fields for the axis are

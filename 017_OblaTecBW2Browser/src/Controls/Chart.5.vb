@@ -142,21 +142,21 @@ Partial Public Class Chart
   Private Function CreateOrganizeWindowTable() As Tools.Table
     Dim OrgWin As New Tools.Table
     With OrgWin.Columns
-      .Add("SerieIndex", DataTypeEnum.ftInteger)
-      .Add("Renderer", DataTypeEnum.ftInteger)
-      .Add("Inscription", DataTypeEnum.ftInteger)
-      .Add("ColorPalette", DataTypeEnum.ftInteger)
-      .Add("LineWidth", DataTypeEnum.ftInteger)
-      .Add("IsTransparent", DataTypeEnum.ftBoolean)
-      .Add("TransparencyValue", DataTypeEnum.ftInteger)
-      .Add("NotUsed(", DataTypeEnum.ftBoolean)
-      .Add("LegendVisible", DataTypeEnum.ftBoolean)
-      .Add("XTransFormat", DataTypeEnum.ftMemo)
-      .Add("LegendTransFormat", DataTypeEnum.ftMemo)
-      .Add("ScrollStatement", DataTypeEnum.ftMemo)
-      .Add("XValueFormat", DataTypeEnum.ftMemo)
-      .Add("LegendValueFormat", DataTypeEnum.ftMemo)
-      .Add("ValueValueFormat", DataTypeEnum.ftMemo)
+      .Add("SerieIndex", DataTypeEnum.tInteger)
+      .Add("Renderer", DataTypeEnum.tInteger)
+      .Add("Inscription", DataTypeEnum.tInteger)
+      .Add("ColorPalette", DataTypeEnum.tInteger)
+      .Add("LineWidth", DataTypeEnum.tInteger)
+      .Add("IsTransparent", DataTypeEnum.tBoolean)
+      .Add("TransparencyValue", DataTypeEnum.tInteger)
+      .Add("NotUsed(", DataTypeEnum.tBoolean)
+      .Add("LegendVisible", DataTypeEnum.tBoolean)
+      .Add("XTransFormat", DataTypeEnum.tString)
+      .Add("LegendTransFormat", DataTypeEnum.tString)
+      .Add("ScrollStatement", DataTypeEnum.tString)
+      .Add("XValueFormat", DataTypeEnum.tString)
+      .Add("LegendValueFormat", DataTypeEnum.tString)
+      .Add("ValueValueFormat", DataTypeEnum.tString)
     End With
     Return OrgWin
   End Function
@@ -232,7 +232,7 @@ Partial Public Class Chart
                                    ByVal tb As Tools.Table _
                                    )
     Try
-      Dim SerieIndex As Integer = Series(Serie)
+      Dim SerieIndex As Integer = Series.IndexOf(Serie)
       If (SerieIndex >= 0) AndAlso (SerieIndex < Series.Count) Then
         ' The row is added before its values are set, so an exception after 238 leaves a partly
         ' filled row in the table.

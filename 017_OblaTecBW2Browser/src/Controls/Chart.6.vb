@@ -478,10 +478,10 @@ Namespace Controls
             If Me.MenuItem.KeyExists(Me.GUID + "ChartColorPalette") Then
                 With Me.MenuItem.Item(Me.GUID + "ChartColorPalette")
                     Select Case Me.m_SelectedSerie.m_Colors.Palette
-                        Case ChartSeries.Serie.Colors.Type.Fat : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPaletteColorful")
-                        Case ChartSeries.Serie.Colors.Type.HightContrast : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPaletteHighContrast")
-                        Case ChartSeries.Serie.Colors.Type.Pastelle : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPalettePastelShade")
-                        Case ChartSeries.Serie.Colors.Type.ShadedRed : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPaletteShadesRed")
+                        Case ChartSeries.Serie.Colors.Type.Colorful : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPaletteColorful")
+                        Case ChartSeries.Serie.Colors.Type.HighContrast : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPaletteHighContrast")
+                        Case ChartSeries.Serie.Colors.Type.PastelShade : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPalettePastelShade")
+                        Case ChartSeries.Serie.Colors.Type.ShadesRed : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPaletteShadesRed")
                         Case ChartSeries.Serie.Colors.Type.ShadesBlue : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPaletteShadesBlue")
                         Case ChartSeries.Serie.Colors.Type.ShadesGreen : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPaletteShadesGreen")
                         Case ChartSeries.Serie.Colors.Type.ShadesYellow : .CurrentToolTipText = Me.GetCaptionByKey("BW2ChartColorPaletteShadesYellow")
@@ -518,7 +518,7 @@ Namespace Controls
                 ' When the edit item has a ChartSerieSelect control, the balloon points at it
                 ' instead of at the chart.
                 If (Me.m_Edititem IsNot Nothing) AndAlso Me.m_Edititem.Host.ControlNames.ContainsKey("ChartSerieSelect") Then
-                    Dim control As Control = Me.m_Edititem.Host.Item("ChartSerieSelect")
+                    Dim control As Control = Me.m_Edititem.Host.Control("ChartSerieSelect")
                     control.BalloonBox(msg, Me.m_txtTitleBW2Notification, "msgbox2")
                 Else
                     Me.BalloonBox(msg, Me.m_txtTitleBW2Notification, "msgbox2")
@@ -541,7 +541,7 @@ Namespace Controls
                 End If
                 Me.SetException(msg)
                 If (Me.m_Edititem IsNot Nothing) AndAlso Me.m_Edititem.Host.ControlNames.ContainsKey("ChartSerieSelect") Then
-                    Dim control As Control = Me.m_Edititem.Host.Item("ChartSerieSelect")
+                    Dim control As Control = Me.m_Edititem.Host.Control("ChartSerieSelect")
                     control.BalloonBox(msg, Me.m_txtTitleBW2Notification, "msgbox2")
                 Else
                     Me.BalloonBox(msg, Me.m_txtTitleBW2Notification, "msgbox2")

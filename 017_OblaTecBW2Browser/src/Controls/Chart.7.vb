@@ -43,7 +43,7 @@ Namespace Controls
                 Dim OriginTable As Table = Serie.m_OriginTables(TableIdx)
                 For ColumnIdx = 0 To Serie.ColumnsCategoryAxis.Count - 1
                     Dim ColumnCA As ChartSeries.Serie.Columns.Column = Serie.ColumnsCategoryAxis(ColumnIdx)
-                    If Not OriginTable.Columns.Contains(ColumnCA.m_Name) Then
+                    If Not OriginTable.Columns.Exists(ColumnCA.m_Name) Then
                         If Not CaptionsHT.ContainsKey(ColumnCA.m_Name) Then
                             CaptionsHT.Add(ColumnCA.m_Name, GetCaptionByKey(ColumnCA.m_Name))
                         End If
@@ -51,7 +51,7 @@ Namespace Controls
                 Next
                 For ColumnIdx = 0 To Serie.ColumnsValueAxis.Count - 1
                     Dim ColumnVA As ChartSeries.Serie.Columns.Column = Serie.ColumnsValueAxis(ColumnIdx)
-                    If Not OriginTable.Columns.Contains(ColumnVA.m_Name) Then
+                    If Not OriginTable.Columns.Exists(ColumnVA.m_Name) Then
                         If Not CaptionsHT.ContainsKey(ColumnVA.m_Name) Then
                             CaptionsHT.Add(ColumnVA.m_Name, GetCaptionByKey(ColumnVA.m_Name))
                         End If
@@ -60,7 +60,7 @@ Namespace Controls
                 For ColumnIdx = 0 To Serie.ColumnsData.Count - 1
                     Dim ColumnD As ChartSeries.Serie.Columns.Column
                     ColumnD = Serie.ColumnsData(ColumnIdx)
-                    If Not OriginTable.Columns.Contains(ColumnD.m_Name) Then
+                    If Not OriginTable.Columns.Exists(ColumnD.m_Name) Then
                         If Not CaptionsHT.ContainsKey(ColumnD.m_Name) Then
                             CaptionsHT.Add(ColumnD.m_Name, GetCaptionByKey(ColumnD.m_Name))
                         End If
@@ -528,8 +528,8 @@ Namespace Controls
                     For ColumnIdx = 0 To Serie.ColumnsData.Count - 1
                         ' Make sure the datatypes are numeric
                         Select Case Serie.ColumnsData(ColumnIdx).m_Datatype
-                            Case BW2Global.DataTypeEnum.DecimalType, BW2Global.DataTypeEnum.NVarCharType,
-                                BW2Global.DataTypeEnum.VarCharType, BW2Global.DataTypeEnum.DateTimeType
+                            Case BW2Global.DataTypeEnum.tDecimal, BW2Global.DataTypeEnum.tString,
+                                BW2Global.DataTypeEnum.tString, BW2Global.DataTypeEnum.tDate
                                 Dim Caption As String
                                 Caption = GetCaptionByKey("BW2ChartError_ValueIsNotNumeric")
                                 Caption = Replace(Caption, "[{ValueType}]", Serie.ColumnsData(ColumnIdx).m_Datatype.ToString)
@@ -544,9 +544,9 @@ Namespace Controls
             For ColumnIdx = 0 To Columns.Count - 1
                 Dim Column As ChartSeries.Serie.Columns.Column = Columns(ColumnIdx)
                 ' Only ID columns that are present in the table get a translated companion column.
-                If Column.m_IsIDColumn AndAlso Table.Columns.Contains(Column.m_Name) Then
+                If Column.m_IsIDColumn AndAlso Table.Columns.Exists(Column.m_Name) Then
 
-                    If TrimStringSimple(Column.m_TranslatedName) <> "" AndAlso Table.Columns.Contains(Column.m_TranslatedName) Then
+                    If TrimStringSimple(Column.m_TranslatedName) <> "" AndAlso Table.Columns.Exists(Column.m_TranslatedName) Then
                         ' Since the table is recreated, related column
                         ' can be translated several times, make sure
                         ' the column hasn't already been translated
@@ -554,7 +554,7 @@ Namespace Controls
                             ' Resets the format
                             Try
                                 Table.Columns.RefreshRelated(Column.m_TranslatedName, Column.m_Name, Table.Columns.Column(Column.m_TranslatedName).Index, Column.m_TranslationFormat, "",
-                                                          m_Portal, "", BW2Global.DataTypeEnum.VarCharType)
+                                                          m_Portal, "", BW2Global.DataTypeEnum.tString)
                             Catch ex As Exception
                                 ' If the conversion fails, the error is traced and the remaining
                                 ' columns are still processed.
@@ -566,7 +566,7 @@ Namespace Controls
                     Else
                         ' Creates the name for the concatened column
                         Column.m_TranslatedName = Columns.CreateTranslatedName(Table, Column.m_Name)
-                        Table.Columns.AddRelated(Column.m_TranslatedName, Column.m_Name, Column.m_TranslationFormat, "", m_Portal, "", BW2Global.DataTypeEnum.VarCharType)
+                        Table.Columns.AddRelated(Column.m_TranslatedName, Column.m_Name, Column.m_TranslationFormat, "", m_Portal, "", BW2Global.DataTypeEnum.tString)
                     End If
 
                 End If
@@ -852,9 +852,9 @@ Namespace Controls
                         Next
                         ' The value loop below starts at column 1, relying on this being the first
                         ' column added to the new table.
-                        ColumnsCAIdx = DataRowsTB.Columns.Add(CategoryAxis, BW2Global.DataTypeEnum.VarCharType).Index
+                        ColumnsCAIdx = DataRowsTB.Columns.Add(CategoryAxis, BW2Global.DataTypeEnum.tString).Index
                     Else
-                        ColumnsCAIdx = DataRowsTB.Columns.Add("INTERNAL_CategoryAxis", BW2Global.DataTypeEnum.VarCharType).Index
+                        ColumnsCAIdx = DataRowsTB.Columns.Add("INTERNAL_CategoryAxis", BW2Global.DataTypeEnum.tString).Index
                     End If
                     Dim ColumnsVAIdx As Integer = -1
                     ' Create the columns according to the type
@@ -867,7 +867,7 @@ Namespace Controls
                         For I As Integer = 0 To Serie.m_Legend.Count - 1
                             Dim ColumnName As String
                             ColumnName = Serie.m_Legend.Item(I).Key
-                            DataRowsTB.Columns.Add(ColumnName, BW2Global.DataTypeEnum.IntegerType)
+                            DataRowsTB.Columns.Add(ColumnName, BW2Global.DataTypeEnum.tInteger)
                         Next
                     ElseIf Serie.ColumnsData.Count > 0 Then
                         ' Create the columns from the valuecolumns
@@ -878,7 +878,7 @@ Namespace Controls
                             End If
                             valueaxis = valueaxis & Serie.ColumnsData(I).m_Name
                         Next
-                        ColumnsVAIdx = DataRowsTB.Columns.Add(valueaxis, BW2Global.DataTypeEnum.IntegerType).Index
+                        ColumnsVAIdx = DataRowsTB.Columns.Add(valueaxis, BW2Global.DataTypeEnum.tInteger).Index
                     End If
 
                     Dim columscount As Integer = Serie.m_X.Count
@@ -928,7 +928,7 @@ Namespace Controls
                                     LegendCaption = Serie.m_Legend.Item(I).Caption
 
 
-                                    If DataRowsTB.Columns.Contains(LegendKey) Then
+                                    If DataRowsTB.Columns.Exists(LegendKey) Then
                                         Serie.m_Datarows.Add(DataRowsTB, ColumnsCAIdx, DataRowsTB.Columns.Column(LegendKey).Index, LegendCaption)
                                     End If
                                 Next

@@ -133,10 +133,10 @@ Partial Public Class Chart
 		Dim parentCaption As String = ""
 		If Columns.Count <= 0 Then
 			Dim key As String = m_EmptyKey
-			If Not Nodes(key) Then
-				Nodes.Add(parentKey, key, "", "", "", key, False, BW2Global.DataTypeEnum.String)
-				If AdditionalNodes IsNot Nothing AndAlso Not AdditionalNodes(key) Then
-					AdditionalNodes.Add(parentKey, key, "", "", "", key, False, BW2Global.DataTypeEnum.String)
+			If Not Nodes.KeyExists(key) Then
+				Nodes.Add(parentKey, key, "", "", "", key, False, BW2Global.DataTypeEnum.tString)
+				If AdditionalNodes IsNot Nothing AndAlso Not AdditionalNodes.KeyExists(key) Then
+					AdditionalNodes.Add(parentKey, key, "", "", "", key, False, BW2Global.DataTypeEnum.tString)
 				End If
 			End If
 		Else
@@ -159,17 +159,17 @@ Partial Public Class Chart
 					nodeKey = parentKey & m_KeySeparator & caption
 					nodeCaption = parentCaption & m_CaptionSeperator & caption
 				End If
-				If Not Nodes(nodeKey) Then
+				If Not Nodes.KeyExists(nodeKey) Then
 					Dim dataType As BW2Global.DataTypeEnum = column.m_Datatype
 					' Translated values are text, so the node is typed String whatever the
 					' column's own datatype is.
 					If column.m_TranslatedName <> "" Then
-						dataType = BW2Global.DataTypeEnum.String
+						dataType = BW2Global.DataTypeEnum.tString
 					End If
 					Nodes.Add(parentKey, nodeKey, value, caption, value, nodeCaption, column.m_SortDescending, dataType)
 					' AdditionalNodes only receives nodes that were new to Nodes. A node already
 					' present in Nodes is never added here.
-					If AdditionalNodes IsNot Nothing AndAlso Not AdditionalNodes(nodeKey) Then
+					If AdditionalNodes IsNot Nothing AndAlso Not AdditionalNodes.KeyExists(nodeKey) Then
 						AdditionalNodes.Add(parentKey, nodeKey, value, caption, value, nodeCaption, column.m_SortDescending, dataType)
 					End If
 				End If
@@ -426,11 +426,11 @@ Partial Public Class Chart
 		Dim items As New ListItems(False)
 		items.Add("", "")
 		Select Case Column.m_Datatype
-			Case BW2Global.DataTypeEnum.Boolean
+			Case BW2Global.DataTypeEnum.tBoolean
 				items.Add("True/False", "True/False")
 				items.Add("Yes/No", "Yes/No")
 				items.Add("On/Off", "On/Off")
-			Case BW2Global.DataTypeEnum.Date
+			Case BW2Global.DataTypeEnum.tDate
 				items.Add("ddd dd.MM.yyyy", "ddd dd.MM.yyyy")
 				items.Add("ddd dd.MM.yyyy HH:mm", "ddd dd.MM.yyyy HH:mm")
 				items.Add("Short Date", "Short Date")
@@ -440,7 +440,7 @@ Partial Public Class Chart
 				items.Add("Short Time", "Short Time")
 				items.Add("Medium Time", "Medium Time")
 				items.Add("Long Time", "Long Time")
-			Case BW2Global.DataTypeEnum.Integer, BW2Global.DataTypeEnum.Long, BW2Global.DataTypeEnum.Single, BW2Global.DataTypeEnum.Double, BW2Global.DataTypeEnum.Currency, BW2Global.DataTypeEnum.Decimal
+			Case BW2Global.DataTypeEnum.tInteger, BW2Global.DataTypeEnum.tLong, BW2Global.DataTypeEnum.tDouble, BW2Global.DataTypeEnum.tDouble, BW2Global.DataTypeEnum.tDecimal, BW2Global.DataTypeEnum.tDecimal
 				items.Add("#,##0.##", "#,##0.##")
 				items.Add("#,##0.00", "#,##0.00")
 				items.Add("General Number", "General Number")
@@ -468,7 +468,7 @@ Partial Public Class Chart
 		If items.Count > 0 Then
 			' The selection falls back to the first serie when none is selected or the selected
 			' one is no longer in Series.
-			If m_SelectedSerie Is Nothing OrElse Series(m_SelectedSerie) = -1 Then
+			If m_SelectedSerie Is Nothing OrElse Series.IndexOf(m_SelectedSerie) = -1 Then
 				items(0).Selected = True
 				m_SelectedSerie = CType(items(0).Key, ChartSeries.Serie)
 			End If

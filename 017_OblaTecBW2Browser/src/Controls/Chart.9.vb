@@ -81,7 +81,7 @@ Namespace Controls
 
                     ' Related columns apply to value-axis columns, and to category-axis columns
                     ' only when the chart style is PieChart.
-                    If Column.m_Type = ChartSeries.Serie.Columns.Type.ValueAxis OrElse (Column.m_Type = ChartSeries.Serie.Columns.Type.CategoryAxis AndAlso m_Style = Chart.Style.PieChart) Then
+                    If Column.m_Type = ChartSeries.Serie.Columns.Type.ValueAxis OrElse (Column.m_Type = ChartSeries.Serie.Columns.Type.CategoryAxis AndAlso m_Style = Chart.Style.Normal) Then
                         EditPropertyChangedInner(EditItem.Properties, "ChartColumnRelatedColumns", Column.m_RelatedColumns, False, Nothing)
                         EditControlChangedInner(EditItem.Host, "InputChartColumnRelatedColumns", True, True, Nothing)
                     Else
@@ -209,7 +209,7 @@ Namespace Controls
                             Dim pos As Integer = 0
                             Dim LegendEntries As ChartLegend.SerieLegend.Info
                             For col As Integer = 0 To NumItem - 1
-                                LegendEntries.Color = Colors.Item(pos)
+                                LegendEntries.Color = Colors.Value(pos)
                                 LegendEntries.Caption = Serie.m_X(col).Caption
 
                                 Serie.m_Legend.m_Entries.Add(LegendEntries)
@@ -241,19 +241,19 @@ Namespace Controls
                             Dim DataRow As ChartSeries.Serie.DataRows.DataRow = Serie.m_Datarows.Item(k)
 
                             If j >= Serie.m_Colors.Count Then j = 0
-                            DataRow.m_FillColor = Serie.m_Colors.Item(j)
+                            DataRow.m_FillColor = Serie.m_Colors.Value(j)
 
                             ' With a legend, each row adds its own entry. A donut without a legend
                             ' adds one entry per row, all with the serie's caption.
                             If Serie.HasLegend Then
                                 Dim LegendEntries As ChartLegend.SerieLegend.Info
-                                LegendEntries.Color = Serie.m_Colors.Item(j)
+                                LegendEntries.Color = Serie.m_Colors.Value(j)
                                 LegendEntries.Caption = DataRow.m_LegendCaption
                                 Serie.m_Legend.m_Entries.Add(LegendEntries)
 
                             ElseIf Serie.RenderHint.Renderer.m_Type = ChartRenderer.Type.Donut Then
                                 Dim LegendEntries As ChartLegend.SerieLegend.Info
-                                LegendEntries.Color = Serie.m_Colors.Item(j)
+                                LegendEntries.Color = Serie.m_Colors.Value(j)
                                 LegendEntries.Caption = Serie.m_Legend.GetCaption
                                 Serie.m_Legend.m_Entries.Add(LegendEntries)
                             End If
@@ -280,14 +280,14 @@ Namespace Controls
             For i As Integer = 0 To Series.Count - 1
                 Dim Serie As ChartSeries.Serie = Series.Item(i)
                 If IsAvailable(Serie) Then
-                    Using Graphics As Drawing.Graphics = Me.Container.CreateGraphics
+                    Using Graphics As System.Drawing.Graphics = Me.Container.CreateGraphics
                         Try
                             ' With more than one serie, the serie's own caption is also a legend
                             ' line. The width of the colour square is subtracted from its measured
                             ' width.
                             If Series.Count > 1 Then
                                 Dim legendCaption As String = Serie.m_Legend.GetCaption
-                                Dim size As Drawing.SizeF = Graphics.MeasureString(legendCaption, m_Font)
+                                Dim size As System.Drawing.SizeF = Graphics.MeasureString(legendCaption, m_Font)
                                 MaxWidth = Math.Max(CInt(size.Width - m_Legend.m_SquareWidth), MaxWidth)
                                 MaxHeight = Math.Max(CInt(size.Height), MaxHeight)
                             End If
@@ -295,7 +295,7 @@ Namespace Controls
                             If Serie.RenderHint.Renderer.m_Type = ChartRenderer.Type.Pie Then
                                 For col As Integer = 0 To Serie.m_X.Count - 1
                                     Dim legendCaption As String = Serie.m_X(col).Caption
-                                    Dim size As Drawing.SizeF = Graphics.MeasureString(legendCaption, m_Font)
+                                    Dim size As System.Drawing.SizeF = Graphics.MeasureString(legendCaption, m_Font)
                                     MaxWidth = Math.Max(CInt(size.Width), MaxWidth)
                                     MaxHeight = Math.Max(CInt(size.Height), MaxHeight)
                                 Next
@@ -304,7 +304,7 @@ Namespace Controls
                                 ' Perform measure for DonutCharts else MaxWidth/ MaxHeight stay 0 and chart is not present in excel or image
                                 If Serie.RenderHint.Renderer.m_Type = ChartRenderer.Type.Donut Then
                                     Dim legendCaption As String = Serie.m_Legend.GetCaption
-                                    Dim size As Drawing.SizeF = Graphics.MeasureString(legendCaption, m_Font)
+                                    Dim size As System.Drawing.SizeF = Graphics.MeasureString(legendCaption, m_Font)
                                     MaxWidth = CInt(size.Width)
                                     MaxHeight = CInt(size.Height)
                                 End If
@@ -314,7 +314,7 @@ Namespace Controls
                                     ' A Nothing caption is measured as an empty string, and other
                                     ' captions are trimmed before measuring.
                                     Dim legendCaption As String = If(Serie.m_Legend.Item(col).Caption, "")
-                                    Dim size As Drawing.SizeF = Graphics.MeasureString(legendCaption.Trim, m_Font)
+                                    Dim size As System.Drawing.SizeF = Graphics.MeasureString(legendCaption.Trim, m_Font)
                                     MaxWidth = Math.Max(CInt(size.Width), MaxWidth)
                                     MaxHeight = Math.Max(CInt(size.Height), MaxHeight)
                                 Next
@@ -349,11 +349,11 @@ Namespace Controls
         ''' column with the same name gives False.
         ''' </summary>
         Private Function IsTranslateableField(ByVal Column As OblaTec.BW2Browser.Tools.Column) As Boolean
-            If Column.DataType = DataTypeEnum.LargeText Then
+            If Column.DataType = DataTypeEnum.tString Then
                 Return True
 
             ElseIf Column.m_Name.EndsWith("_ID") OrElse Column.m_Name.EndsWith("_BOID") Then
-                If Column.DataType = DataTypeEnum.Number OrElse Column.DataType = DataTypeEnum.AutoNumber Then Return True
+                If Column.DataType = DataTypeEnum.tDecimal OrElse Column.DataType = DataTypeEnum.tLong Then Return True
             End If
             Return False
         End Function
@@ -400,8 +400,8 @@ Namespace Controls
 
                         ' Rows are keyed by their string value, so a repeated value keeps only its
                         ' first caption.
-                        If Not Nodes.Item(CStr(Value)) Then
-                            Nodes.AddToRoot(CStr(Value), Value, Caption, DataTypeEnum.Time, DataTypeEnum.Time)
+                        If Not Nodes.KeyExists(CStr(Value)) Then
+                            Nodes.AddToRoot(CStr(Value), Value, Caption, DataTypeEnum.tDate, DataTypeEnum.tDate)
                         End If
                     Next
 
@@ -535,7 +535,7 @@ Namespace Controls
                                 ChartSerie.SetRendererType(RendererType)
                                 For l As Integer = 0 To Serie.m_Legend.m_Entries.Count - 1
                                     Dim li As ChartLegend.SerieLegend.Info = CType(Serie.m_Legend.m_Entries.Item(l), ChartLegend.SerieLegend.Info)
-                                    Dim Color As Drawing.Color = li.Color
+                                    Dim Color As System.Drawing.Color = li.Color
                                     ChartSerie.SetPointsColor(Color, l)
                                 Next
                             Catch ex As Exception
@@ -570,7 +570,7 @@ Namespace Controls
                                         ' determinare quale legenda (e di conseguenza colori) assegnare agli spicchi
                                         For l As Integer = 0 To Serie.m_Legend.m_Entries.Count - 1
                                             Dim li As ChartLegend.SerieLegend.Info = CType(Serie.m_Legend.m_Entries.Item(l), ChartLegend.SerieLegend.Info)
-                                            Dim Color As Drawing.Color = li.Color
+                                            Dim Color As System.Drawing.Color = li.Color
                                             ChartSerie.SetPointsColor(Color, l)
                                         Next
 
@@ -604,8 +604,8 @@ Namespace Controls
         Private Sub ExcelSetAxis(ByVal Chart As Excel.Chart)
             ' Visibility is set for both axes before any axis object is read, and hidden axes are
             ' left untouched.
-            Chart.Item(Excel.Chart.AxisType.Category) = m_Axes.m_X.m_Visible
-            Chart.Item(Excel.Chart.AxisType.Value) = m_Axes.m_Y.m_Visible
+            Chart.AxisVisible(Excel.Chart.AxisType.Category) = m_Axes.m_X.m_Visible
+            Chart.AxisVisible(Excel.Chart.AxisType.Value) = m_Axes.m_Y.m_Visible
 
             If m_Axes.m_X.m_Visible Then
                 Dim xlAxis As Excel.Chart.Axis = Chart.GetAxis(Excel.Chart.AxisType.Category)

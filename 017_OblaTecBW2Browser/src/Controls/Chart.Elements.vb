@@ -172,7 +172,7 @@ Partial Public Class Chart
                     Return
                 End If
                 Dim NewItems As ListItems = GetSelectedColumnsList(True, m_SelectedColumn)
-                CType(EditItem.Host.Item("ListSelectedColumns2"), Tools.List).Value = NewItems
+                CType(EditItem.Host.Control("ListSelectedColumns2"), Tools.List).Value = NewItems
                 ' The second list control gets NewItems.Clone rather than the instance given to
                 ' ListSelectedColumns2.
                 EditControlChangedInner(EditItem.Host, "ListSelectedColumns", True, True, CType(NewItems.Clone, ListItems))
@@ -346,10 +346,10 @@ Partial Public Class Chart
             Return
         End If
         If (ListItems Is Nothing) = False Then
-            CType(Host.Item(ControlName), Tools.List).Value = ListItems
+            CType(Host.Control(ControlName), Tools.List).Value = ListItems
         End If
-        Host.Item(ControlName).Enabled = Enabled
-        Host.Item(ControlName).Visible = Visible
+        Host.Control(ControlName).Enabled = Enabled
+        Host.Control(ControlName).Visible = Visible
     End Sub
 
     Private Sub ChangeSeriesList(ByVal EditItem As BusinessItem)

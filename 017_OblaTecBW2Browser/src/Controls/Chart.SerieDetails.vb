@@ -242,25 +242,31 @@ Namespace Controls
             ''' colour.
             ''' </summary>
             Friend Class Colors
+                Implements IDisposable
                 ''' <summary>
                 ''' Stored by number in the serie stream, so members must keep their order and new
                 ''' ones go at the end.
                 ''' </summary>
                 Friend Enum Type
-                    Fat
-                    Pastelle
-                    HightContrast
+                    Colorful
+                    PastelShade
+                    HighContrast
                     UniBlue
                     UniGreen
                     UniRed
                     UniYellow
                     ShadesBlue
                     ShadesGreen
-                    ShadedRed
+                    ShadesRed
                     ShadesYellow
+                    ' Palettes built to the number of items shown (one colour per item).
+                    CustomNumItems
+                    RAG_Bar_NumItems
+                    TrafficLight_NumItems
+                    RAG_Bar_NumItems_50
                 End Enum
                 Private m_Colors As New ArrayList
-                Private m_Palette As Type = Type.Fat
+                Private m_Palette As Type = Type.Colorful
 
                 ''' <summary>
                 ''' m_Colors is still empty here, so SetColors builds the Fat palette even though
@@ -273,7 +279,7 @@ Namespace Controls
                     MyBase.New()
                     SetColors(Palette, Count)
                 End Sub
-                Friend Sub Dispose()
+                Friend Sub Dispose() Implements IDisposable.Dispose
                     On Error Resume Next
                     m_Colors.Clear() : m_Colors = Nothing
                 End Sub
@@ -366,20 +372,73 @@ Namespace Controls
                     If m_Palette <> Palette OrElse m_Colors.Count <= 0 OrElse (m_Colors.Count <> Count AndAlso Count <> 0) Then
                         m_Palette = Palette
                         Select Case Palette
-                            Case Type.Fat : SetFat()
-                            Case Type.HightContrast : SetHighContrast()
-                            Case Type.Pastelle : SetPastelle()
+                            Case Type.Colorful : SetFat()
+                            Case Type.HighContrast : SetHighContrast()
+                            Case Type.PastelShade : SetPastelle()
                             Case Type.UniBlue : SetUni(Color.FromArgb(81, 121, 214))
                             Case Type.UniGreen : SetUni(Color.FromArgb(102, 204, 102))
                             Case Type.UniRed : SetUni(Color.FromArgb(239, 47, 65))
                             Case Type.UniYellow : SetUni(Color.FromArgb(255, 199, 0))
                             Case Type.ShadesBlue : SetShades(Color.FromArgb(32, 80, 200), Count)
                             Case Type.ShadesGreen : SetShades(Color.FromArgb(27, 121, 27), Count)
-                            Case Type.ShadedRed : SetShades(Color.FromArgb(225, 0, 14), Count)
+                            Case Type.ShadesRed : SetShades(Color.FromArgb(225, 0, 14), Count)
                             Case Type.ShadesYellow : SetShades(Color.FromArgb(255, 199, 0), Count)
+                            Case Type.CustomNumItems : SetCustom(Count)
+                            Case Type.RAG_Bar_NumItems : SetRAG(Count, False)
+                            Case Type.RAG_Bar_NumItems_50 : SetRAG(Count, True)
+                            Case Type.TrafficLight_NumItems : SetTrafficLight(Count)
                         End Select
                     End If
                 End Sub
+                ''' <summary>
+                ''' Count colours taken in turn from the Colorful palette (5 when Count is 0 or less).
+                ''' </summary>
+                Private Sub SetCustom(ByVal Count As Integer)
+                    If Count <= 0 Then Count = 5
+                    SetFat()
+                    Dim Base As New ArrayList(m_Colors)
+                    m_Colors.Clear()
+                    For Index As Integer = 0 To Count - 1
+                        m_Colors.Add(Base(Index Mod Base.Count))
+                    Next
+                End Sub
+                ''' <summary>
+                ''' Count colours running evenly from red over amber to green. With Half, the middle
+                ''' item (the 50 % mark) is exactly amber.
+                ''' </summary>
+                Private Sub SetRAG(ByVal Count As Integer, ByVal Half As Boolean)
+                    If Count <= 0 Then Count = 5
+                    Dim Red As Color = Color.FromArgb(239, 47, 65)
+                    Dim Amber As Color = Color.FromArgb(255, 199, 0)
+                    Dim Green As Color = Color.FromArgb(102, 204, 102)
+                    m_Colors.Clear()
+                    For Index As Integer = 0 To Count - 1
+                        Dim t As Double = If(Count = 1, 0.0, Index / (Count - 1))
+                        m_Colors.Add(If(t < 0.5, Mix(Red, Amber, t * 2), Mix(Amber, Green, (t - 0.5) * 2)))
+                    Next
+                    If Half AndAlso Count >= 3 Then
+                        ' The middle item is exactly amber.
+                        m_Colors((Count - 1) \ 2) = Amber
+                    End If
+                End Sub
+                ''' <summary>
+                ''' Count colours in three equal bands: red, yellow, green.
+                ''' </summary>
+                Private Sub SetTrafficLight(ByVal Count As Integer)
+                    If Count <= 0 Then Count = 3
+                    m_Colors.Clear()
+                    For Index As Integer = 0 To Count - 1
+                        Dim Band As Integer = CInt(Math.Floor(Index * 3.0 / Count))
+                        Select Case Band
+                            Case 0 : m_Colors.Add(Color.FromArgb(239, 47, 65))
+                            Case 1 : m_Colors.Add(Color.FromArgb(255, 199, 0))
+                            Case Else : m_Colors.Add(Color.FromArgb(102, 204, 102))
+                        End Select
+                    Next
+                End Sub
+                Private Shared Function Mix(ByVal a As Color, ByVal b As Color, ByVal t As Double) As Color
+                    Return Color.FromArgb(CInt(a.R + (CInt(b.R) - a.R) * t), CInt(a.G + (CInt(b.G) - a.G) * t), CInt(a.B + (CInt(b.B) - a.B) * t))
+                End Function
                 Friend Sub AddColor(ByVal Color As Color)
                     m_Colors.Add(Color)
                 End Sub
@@ -539,7 +598,7 @@ Namespace Controls
                 ''' <summary>
                 ''' An out-of-range get returns Nothing, and an out-of-range set does nothing.
                 ''' </summary>
-                Friend Property Item(ByVal Index As Integer) As Column
+                Default Friend Property Item(ByVal Index As Integer) As Column
                     Get
                         If Index >= 0 AndAlso Index < m_Columns.Count Then Return CType(m_Columns(Index), Column)
                     End Get
@@ -550,7 +609,7 @@ Namespace Controls
                 ''' <summary>
                 ''' Linear search that returns the first column with that internal name.
                 ''' </summary>
-                Friend Property Item(ByVal InternalName As String) As Column
+                Default Friend Property Item(ByVal InternalName As String) As Column
                     Get
                         For Index As Integer = 0 To m_Columns.Count - 1
                             Dim Column As Column = CType(m_Columns(Index), Column)
@@ -594,7 +653,7 @@ Namespace Controls
                     ' Returns the first name not yet in Table, starting from the current counter.
                     ' The counter is not moved past the returned name, so a second call before
                     ' that column is added returns the same name.
-                    While Table.Columns.Contains("Translated" & ColName & m_TranslatedCount.ToString)
+                    While Table.Columns.Exists("Translated" & ColName & m_TranslatedCount.ToString)
                         m_TranslatedCount += 1
                     End While
                     Return "Translated" & ColName & m_TranslatedCount.ToString
@@ -603,7 +662,7 @@ Namespace Controls
 					For Index As Integer = 0 To m_Columns.Count - 1
 						Dim Column As Column = CType(m_Columns(Index), Column)
 						' Columns missing from the table keep their previous datatype.
-						If Table.Columns.Contains(Column.m_Name) Then Column.m_Datatype = Table.Columns.Column(Column.m_Name).DataType
+						If Table.Columns.Exists(Column.m_Name) Then Column.m_Datatype = Table.Columns.Column(Column.m_Name).DataType
 					Next
 				End Sub
 				Friend Sub ResetTranslatedNames()
@@ -687,7 +746,7 @@ Namespace Controls
                     For Index As Integer = 0 To m_Rows.Count - 1 : CType(m_Rows(Index), DataRow).Dispose() : Next
                     m_Rows.Clear()
                 End Sub
-                Friend ReadOnly Property Item(ByVal Index As Integer) As DataRow
+                Default Friend ReadOnly Property Item(ByVal Index As Integer) As DataRow
                     Get
                         If Index >= 0 AndAlso Index < m_Rows.Count Then Return CType(m_Rows(Index), DataRow)
                     End Get
@@ -719,7 +778,7 @@ Namespace Controls
                     Friend Sub Dispose() Implements IDisposable.Dispose
                         m_Arr = Nothing : m_Rows = Nothing : m_Region.Dispose()
                     End Sub
-                    Friend ReadOnly Property Value(ByVal Key As Object) As Decimal
+                    Default Friend ReadOnly Property Value(ByVal Key As Object) As Decimal
                         Get
                             ' A category that is not in the row gives 0, since CDec(Nothing) is 0.
                             Return CDec(m_Arr.Item(Key))

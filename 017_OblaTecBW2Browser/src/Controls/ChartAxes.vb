@@ -350,7 +350,7 @@ Namespace Controls
                         dateKey = Format(StartDate, dateFormat)
                         ' The key is the date text, so calling this again with an overlapping
                         ' range adds no duplicates.
-                        If Not m_Nodes(CStr(StartDate)) Then m_Nodes.AddToRoot(CStr(StartDate), StartDate, dateKey, BW2Global.DataTypeEnum.Date, BW2Global.DataTypeEnum.String)
+                        If Not m_Nodes.KeyExists(CStr(StartDate)) Then m_Nodes.AddToRoot(CStr(StartDate), StartDate, dateKey, BW2Global.DataTypeEnum.tDate, BW2Global.DataTypeEnum.tString)
 
                         Select Case m_Type
                             Case Type.Year
@@ -376,7 +376,7 @@ Namespace Controls
                         If SerieX.HasData AndAlso SerieX.m_Enabled AndAlso SerieX.RenderHint.Renderer.m_Type <> ChartRenderer.Type.Pie AndAlso SerieX.RenderHint.Renderer.m_Type <> ChartRenderer.Type.Donut Then
                             For j As Integer = 1 To SerieX.m_X.m_Nodes.Count - 1
                                 xY = SerieX.m_X.m_Nodes.Item(j)
-                                If Not m_Nodes(xY.Key) Then m_Nodes.Add(xY.m_ParentIndex, xY.Key, xY.m_Value, xY.m_FormattedValue, xY.m_SortKey, xY.Caption, SerieX.m_X.m_Nodes.SortSign(xY.m_Level), SerieX.m_X.m_Nodes.SortDataType(xY.m_Level))
+                                If Not m_Nodes.KeyExists(xY.Key) Then m_Nodes.Add(xY.m_ParentIndex, xY.Key, xY.m_Value, xY.m_FormattedValue, xY.m_SortKey, xY.Caption, SerieX.m_X.m_Nodes.SortSign(xY.m_Level), SerieX.m_X.m_Nodes.SortDataType(xY.m_Level))
                             Next
                         End If
                     Next i

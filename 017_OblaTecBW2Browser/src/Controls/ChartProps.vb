@@ -163,8 +163,8 @@ Friend Class ChartProps
                 Dim Serie As ChartSeries.Serie = m_Chart.SelectedSerie
                 m_Chart.EditPropertyChangedInner(Properties, "ChartActiveSerie", Serie.Caption, True)
                 m_Chart.EditPropertyChangedInner(Properties, "ChartEnabled", Serie.m_Enabled, False)
-                CType(Host.get_ControlContainer("RendererContainer"), OblaTec.BW2Browser.Forms.Container).Visible = Not m_Chart.m_TBHideSubContainerRenderer
-                CType(Host.get_ControlContainer("ColorPaletteContainer"), OblaTec.BW2Browser.Forms.Container).Visible = Not m_Chart.m_TBHideSubContainerColorPalette
+                CType(Host.ControlContainer("RendererContainer"), OblaTec.BW2Browser.Forms.Container).Visible = Not m_Chart.m_TBHideSubContainerRenderer
+                CType(Host.ControlContainer("ColorPaletteContainer"), OblaTec.BW2Browser.Forms.Container).Visible = Not m_Chart.m_TBHideSubContainerColorPalette
                 ' A disabled serie disables its renderer, inscription, palette and legend inputs.
                 ' This happens only inside containers that are not hidden, and the line size is
                 ' passed as 0.

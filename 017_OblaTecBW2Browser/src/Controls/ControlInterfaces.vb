@@ -14,6 +14,7 @@ Namespace Controls
         Function FilterWizardConfigurationKey() As String
         Function IsMatching(ByVal Key As String) As Boolean
         ReadOnly Property FilterToolbar As FilterToolbar
+        Function IDColumn() As String
     End Interface
 
 End Namespace

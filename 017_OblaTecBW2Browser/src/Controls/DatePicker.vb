@@ -127,7 +127,7 @@ Public Class DatePicker
         m_FontBrushNotActualMonth = New SolidBrush(Color.DarkGray)
         m_FontBrushActualMonth = New SolidBrush(Color.Black)
         m_FontBrushWeekOfYear = New SolidBrush(Color.DarkGray)
-        m_FontBrushSelected = New System.Drawing.SolidBrush(Drawing.Color.White)
+        m_FontBrushSelected = New System.Drawing.SolidBrush(System.Drawing.Color.White)
         m_BrushSelected = New System.Drawing.SolidBrush(Color.FromArgb(180, Color.LightGray))
         m_ForwardIconKey = "forward"
         m_BackwardIconKey = "backward"
@@ -282,9 +282,9 @@ Public Class DatePicker
 
                 Dim rgb As Integer = Reader.ReadInt32()
                 If rgb = 0 Then
-                    rule.m_BGColor = Drawing.Color.Empty
+                    rule.m_BGColor = System.Drawing.Color.Empty
                 Else
-                    rule.m_BGColor = Drawing.Color.FromArgb(rgb)
+                    rule.m_BGColor = System.Drawing.Color.FromArgb(rgb)
                 End If
 
                 ' The stored byte is the numeric value of TriState.
@@ -330,8 +330,8 @@ Public Class DatePicker
                     If table Is Nothing = False AndAlso table.Columns.Count > 2 Then
 
                         ' Only a third column of string or int type qualifies as an item ID.
-                        If table.Columns(2).DataType = DataTypeEnum.String OrElse table.Columns(2).DataType = DataTypeEnum.Int Then
-                            rule.m_IDColumn = table.Columns(2).Name
+                        If table.Columns.Column(2).DataType = DataTypeEnum.tString OrElse table.Columns.Column(2).DataType = DataTypeEnum.tInteger Then
+                            rule.m_IDColumn = table.Columns.Column(2).Name
                         End If
 
                     End If
@@ -540,25 +540,25 @@ Public Class DatePicker
         With Element
             Draw.SetClip(New Region(.m_HeaderRectangle))
 
-            Me.skin.ControlSkin.DrawHeaderBackground(Draw, .m_HeaderRectangle, Skin.ControlState.Normal, 0, Skin.HeaderSubType.DatePicker)
+            Me.skin.ControlSkin.DrawHeaderBackground(Draw, .m_HeaderRectangle, OblaTec.BW2Browser.Skin.ControlState.Normal, 0, OblaTec.BW2Browser.Skin.HeaderSubType.DatePicker)
 
             m_FormatHeaderDate = "MMMM yyyy"
 
 
             Dim tmpMonthString As String = Format(.GetHeaderAsDate(), m_FormatHeaderDate)
-            Dim infoDatePicker As Skin.TextRenderInfo = New Skin.TextRenderInfo(Skin.TextAlignment.Center, Skin.TextAlignment.Center, System.Drawing.StringTrimming.EllipsisCharacter)
-            Me.Skin.ControlSkin.DrawText(Draw, .m_HeaderRectangle, tmpMonthString, Skin.ControlState.Normal, infoDatePicker)
+            Dim infoDatePicker As Skin.TextRenderInfo = New Skin.TextRenderInfo(OblaTec.BW2Browser.Skin.TextAlignment.Center, OblaTec.BW2Browser.Skin.TextAlignment.Center, System.Drawing.StringTrimming.EllipsisCharacter)
+            Me.Skin.ControlSkin.DrawText(Draw, .m_HeaderRectangle, tmpMonthString, OblaTec.BW2Browser.Skin.ControlState.Normal, infoDatePicker)
 
             If .m_HeaderRectangle.Contains(m_BackwardIconRectangle) Then
-                Me.Skin.ControlSkin.DrawImage(Draw, New Rectangle(m_BackwardIconRectangle.X, m_BackwardIconRectangle.Y + 3, m_BackwardIconRectangle.Width, m_BackwardIconRectangle.Height), m_BackwardIconKey, Skin.ControlState.Normal, New OblaTec.BW2Browser.Skin.IconInfo(Skin.IconAlignment.Center, Skin.IconAlignment.Center))
+                Me.Skin.ControlSkin.DrawImage(Draw, New Rectangle(m_BackwardIconRectangle.X, m_BackwardIconRectangle.Y + 3, m_BackwardIconRectangle.Width, m_BackwardIconRectangle.Height), m_BackwardIconKey, OblaTec.BW2Browser.Skin.ControlState.Normal, New OblaTec.BW2Browser.Skin.IconInfo(OblaTec.BW2Browser.Skin.IconAlignment.Center, OblaTec.BW2Browser.Skin.IconAlignment.Center))
 
             End If
             If .m_HeaderRectangle.Contains(m_ForwardIconRectangle) Then
-                Me.Skin.ControlSkin.DrawImage(Draw, New Rectangle(m_ForwardIconRectangle.X, m_ForwardIconRectangle.Y + 3, m_ForwardIconRectangle.Width, m_ForwardIconRectangle.Height), m_ForwardIconKey, Skin.ControlState.Normal, New OblaTec.BW2Browser.Skin.IconInfo(Skin.IconAlignment.Center, Skin.IconAlignment.Center))
+                Me.Skin.ControlSkin.DrawImage(Draw, New Rectangle(m_ForwardIconRectangle.X, m_ForwardIconRectangle.Y + 3, m_ForwardIconRectangle.Width, m_ForwardIconRectangle.Height), m_ForwardIconKey, OblaTec.BW2Browser.Skin.ControlState.Normal, New OblaTec.BW2Browser.Skin.IconInfo(OblaTec.BW2Browser.Skin.IconAlignment.Center, OblaTec.BW2Browser.Skin.IconAlignment.Center))
 
             End If
-            Me.skin.ControlSkin.DrawBorder(Draw, New Rectangle(.m_HeaderRectangle.Location, .m_HeaderRectangle.Size), Skin.ControlState.Normal, Skin.BorderStyle.Border3D)
-            Me.skin.ControlSkin.DrawBorder(Draw, New Rectangle(New Point(.m_HeaderRectangle.X + 1, .m_HeaderRectangle.Y + 1), New Size(.m_HeaderRectangle.Width - 1, .m_HeaderRectangle.Height - 1)), Skin.ControlState.Normal, Skin.BorderStyle.BorderHeader)
+            Me.skin.ControlSkin.DrawBorder(Draw, New Rectangle(.m_HeaderRectangle.Location, .m_HeaderRectangle.Size), OblaTec.BW2Browser.Skin.ControlState.Normal, OblaTec.BW2Browser.Skin.BorderStyle.Border3D)
+            Me.skin.ControlSkin.DrawBorder(Draw, New Rectangle(New Point(.m_HeaderRectangle.X + 1, .m_HeaderRectangle.Y + 1), New Size(.m_HeaderRectangle.Width - 1, .m_HeaderRectangle.Height - 1)), OblaTec.BW2Browser.Skin.ControlState.Normal, OblaTec.BW2Browser.Skin.BorderStyle.BorderHeader)
 
             Draw.ResetClip()
         End With
@@ -567,9 +567,9 @@ Public Class DatePicker
     Private ReadOnly Property DatePickerType() As OblaTec.BW2Browser.Skin.DatePickerType
         Get
             If IsPopUp Then
-                Return Skin.DatePickerType.PopUp
+                Return OblaTec.BW2Browser.Skin.DatePickerType.PopUp
             Else
-                Return Skin.DatePickerType.Default
+                Return OblaTec.BW2Browser.Skin.DatePickerType.Default
             End If
         End Get
     End Property
@@ -938,7 +938,7 @@ Public Class DatePicker
             Case "RulesList"
                 Select Case e.Name
                     Case "RowSelect"
-                        Dim ruleKey As String = CStr(e.Item("Key"))
+                        Dim ruleKey As String = CStr(e.Argument("Key"))
                         ' Selecting a row loads that rule's values into the rule editor
                         ' properties.
                         SetRule(Me.m_EditItem, Me.m_Rules.Item(ruleKey))
@@ -972,22 +972,22 @@ Public Class DatePicker
 
             If EditItem.Host.ControlNames.ContainsKey("RulesList") Then
 
-                CType(EditItem.Host.Controls("RulesList"), OblaTec.BW2Browser.Tools.List).Value = Me.GetRuleListItems()
-                Me.m_RulesList = CType(EditItem.Host.Controls("RulesList"), OblaTec.BW2Browser.Tools.List)
-                Dim oldRuleListItem As OblaTec.BW2Browser.Tools.ListItem = m_RulesList.xList.SelectedItem
+                CType(EditItem.Host.Control("RulesList"), OblaTec.BW2Browser.Tools.List).Value = Me.GetRuleListItems()
+                Me.m_RulesList = CType(EditItem.Host.Control("RulesList"), OblaTec.BW2Browser.Tools.List)
+                Dim oldRuleListItem As OblaTec.BW2Browser.Tools.ListItem = m_RulesList.abf.SelectedItem
                 ' With no row selected, the first rule is selected and shown. If there are no
                 ' rules, the rule inputs are cleared.
                 If oldRuleListItem Is Nothing Then
-                    If m_RulesList.xList.Count > 0 Then
-                        m_RulesList.xList.Item(0).Selected = True
-                        SetRule(EditItem, m_Rules.Item(CStr(m_RulesList.xList.Item(0).Key)))
+                    If m_RulesList.abf.Count > 0 Then
+                        m_RulesList.abf.Item(0).Selected = True
+                        SetRule(EditItem, m_Rules.Item(CStr(m_RulesList.abf.Item(0).Key)))
                     Else
                         SetRule(EditItem, Nothing)
                     End If
                 Else
                     SetRule(EditItem, m_Rules.Item(CStr(oldRuleListItem.Key)))
                 End If
-                CType(EditItem.Host.Controls("RulesList"), List).Value = Me.m_RulesList.xList
+                CType(EditItem.Host.Control("RulesList"), List).Value = Me.m_RulesList.abf
             End If
 
         End With
@@ -1023,7 +1023,7 @@ Public Class DatePicker
                             End If
                             EditItem.Properties.Item("SelectionTypeWeekCount").Value = WeekDayCount
                             Dim msg = GetCaptionByKey("BW2ValidRange")
-                            EditItem.Host.Controls("RTFSQLStatement").BalloonBox(msg, Me.m_txtTitleBW2Notification, "msgbox2")
+                            EditItem.Host.Control("RTFSQLStatement").BalloonBox(msg, Me.m_txtTitleBW2Notification, "msgbox2")
 
                         End If
                         Me.m_WeekDayCount = WeekDayCount
@@ -2028,11 +2028,11 @@ Public Class DatePicker
     Private Sub m_RulesList_OnAddItem(ByRef Item As OblaTec.BW2Browser.Tools.ListItem) Handles m_RulesList.OnAddItem
         If Item Is Nothing Then
             Dim InternalName As String = Me.m_Rules.CreateInternalName()
-            Item = New OblaTec.BW2Browser.Tools.ListItem(InternalName, InternalName, Me.m_RulesList.xList)
+            Item = New OblaTec.BW2Browser.Tools.ListItem(InternalName, InternalName, Me.m_RulesList.abf)
         End If
         ' The new rule goes right after the selected row. With no selection IndexOf gives -1, so
         ' it goes to the front.
-        Dim idx As Integer = CInt(Array.IndexOf(Me.m_RulesList.xList.m_Items, Me.m_RulesList.xList.SelectedItem) + 1)
+        Dim idx As Integer = CInt(Array.IndexOf(Me.m_RulesList.abf.m_Items, Me.m_RulesList.abf.SelectedItem) + 1)
 
         Me.m_Rules.Add(Item, idx)
 
@@ -2041,9 +2041,9 @@ Public Class DatePicker
             Me.m_IgnoreChanges = True
             Dim selectItemKey As String = CStr(Item.Key)
 
-            If Me.m_RulesList.xList.SelectedItem Is Nothing AndAlso Me.m_RulesList.xList.Count > 0 Then
-                Me.m_RulesList.xList.Item(0).Selected = True
-                selectItemKey = CStr(Me.m_RulesList.xList.Item(0).Key)
+            If Me.m_RulesList.abf.SelectedItem Is Nothing AndAlso Me.m_RulesList.abf.Count > 0 Then
+                Me.m_RulesList.abf.Item(0).Selected = True
+                selectItemKey = CStr(Me.m_RulesList.abf.Item(0).Key)
             End If
 
             Me.SetRule(Me.m_EditItem, Me.m_Rules.Item(selectItemKey))
@@ -2061,11 +2061,11 @@ Public Class DatePicker
         Try
 
             Me.m_IgnoreChanges = True
-            Dim ruleItem As OblaTec.BW2Browser.Tools.ListItem = Me.m_RulesList.xList.SelectedItem
+            Dim ruleItem As OblaTec.BW2Browser.Tools.ListItem = Me.m_RulesList.abf.SelectedItem
             If ruleItem Is Nothing Then
-                If Me.m_RulesList.xList.Count > 0 Then
-                    Me.m_RulesList.xList.Item(0).Selected = True
-                    ruleItem = Me.m_RulesList.xList.Item(0)
+                If Me.m_RulesList.abf.Count > 0 Then
+                    Me.m_RulesList.abf.Item(0).Selected = True
+                    ruleItem = Me.m_RulesList.abf.Item(0)
                     Me.SetRule(Me.m_EditItem, Me.m_Rules.Item(CStr(ruleItem.Key)))
                 Else
                     Me.SetRule(Me.m_EditItem, Nothing)
@@ -2093,7 +2093,7 @@ Public Class DatePicker
 
     Friend ReadOnly Property SelectedRule() As Rules.Rule
         Get
-            Dim selectedItem As OblaTec.BW2Browser.Tools.ListItem = Me.m_RulesList.xList.SelectedItem
+            Dim selectedItem As OblaTec.BW2Browser.Tools.ListItem = Me.m_RulesList.abf.SelectedItem
 
             If selectedItem Is Nothing Then
                 Return Nothing
@@ -2126,9 +2126,9 @@ Public Class DatePicker
                 If Rule Is Nothing Then
                     .Properties.Item("RuleSQLStatement").Value = Nothing
                     .Properties.Item("RuleBGColor").Value = Nothing
-                    .Host.Controls("InputRuleBGColor").Enabled = False
+                    .Host.Control("InputRuleBGColor").Enabled = False
                     .Properties.Item("RuleBold").Value = Nothing
-                    .Host.Controls("InputRuleBold").Enabled = False
+                    .Host.Control("InputRuleBold").Enabled = False
                 Else
 
                     .Properties.Item("RuleSQLStatement").Value = Rule.m_SQL
@@ -2145,11 +2145,11 @@ Public Class DatePicker
 
                     ' Colour and bold stay disabled until the rule has SQL.
                     If Rule.m_SQL.Trim() = "" Then
-                        .Host.Controls("InputRuleBGColor").Enabled = False
-                        .Host.Controls("InputRuleBold").Enabled = False
+                        .Host.Control("InputRuleBGColor").Enabled = False
+                        .Host.Control("InputRuleBold").Enabled = False
                     Else
-                        .Host.Controls("InputRuleBGColor").Enabled = True
-                        .Host.Controls("InputRuleBold").Enabled = True
+                        .Host.Control("InputRuleBGColor").Enabled = True
+                        .Host.Control("InputRuleBold").Enabled = True
                     End If
 
                 End If
@@ -2921,7 +2921,7 @@ Public Class DatePicker
                 ' Rows without an ID column all share -2, which stays distinct from the -1 that
                 ' ResetItem treats as "all items".
                 Dim ItemID As Long = -2
-                If rule.m_IDColumn <> "" AndAlso ContentTable.Columns.Item(rule.m_IDColumn) Then
+                If rule.m_IDColumn <> "" AndAlso ContentTable.Columns.Exists(rule.m_IDColumn) Then
                     ItemID = CLng(ContentTable.GetValue(j, rule.m_IDColumn))
                 End If
                 Dim iterStartDate As Date = Date.MinValue
@@ -2935,7 +2935,7 @@ Public Class DatePicker
                 If Date.Compare(iterStartDate, Date.MinValue) <> 0 Then
                     If EndDateCol.Trim() = "" Then
                         Me.SetItem(rule, ItemID, iterStartDate)
-                    ElseIf ContentTable.Columns.Item(EndDateCol) Then
+                    ElseIf ContentTable.Columns(EndDateCol) Then
                         Dim iterEndDate As Date = Date.MinValue
                         Dim tmp2 As Object = ContentTable.GetValue(j, EndDateCol)
                         If IsDate(tmp2) Then
@@ -2997,7 +2997,7 @@ Public Class DatePicker
 
         If Not Me.m_RelatedCalendarName = "" Then
             If Me.Container?.Host.ControlNames?.ContainsKey(Me.m_RelatedCalendarName) Then
-                Dim crit As OblaTec.BW2Browser.Forms.Control = Me.Container.Host.Controls(Me.m_RelatedCalendarName)
+                Dim crit As OblaTec.BW2Browser.Forms.Control = Me.Container.Host.Control(Me.m_RelatedCalendarName)
 
                 ' Only a related control that implements IFilterable contributes its selected
                 ' filters.
@@ -3110,8 +3110,8 @@ Public Class DatePicker
     Private Function InitializeRule(ByVal Rule As Rules.Rule, Optional ByVal EditItem As BusinessItem = Nothing) As Boolean
         If Rule.m_SQL.Trim() = "" Then
             If Not EditItem Is Nothing Then
-                EditItem.Host.Controls("InputRuleBold").Enabled = False
-                EditItem.Host.Controls("InputRuleBGColor").Enabled = False
+                EditItem.Host.Control("InputRuleBold").Enabled = False
+                EditItem.Host.Control("InputRuleBGColor").Enabled = False
             End If
 
             Return False
@@ -3124,7 +3124,7 @@ Public Class DatePicker
             If EditItem Is Nothing Then
                 Me.BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
             Else
-                EditItem.Host.Controls("RTFSQLStatement").BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
+                EditItem.Host.Control("RTFSQLStatement").BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
             End If
 
             Return False
@@ -3144,9 +3144,9 @@ Public Class DatePicker
             If EditItem Is Nothing Then
                 Me.BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
             Else
-                EditItem.Host.Controls("InputRuleBold").Enabled = False
-                EditItem.Host.Controls("InputRuleBGColor").Enabled = False
-                EditItem.Host.Controls("RTFSQLStatement").BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
+                EditItem.Host.Control("InputRuleBold").Enabled = False
+                EditItem.Host.Control("InputRuleBGColor").Enabled = False
+                EditItem.Host.Control("RTFSQLStatement").BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
             End If
 
             Return False
@@ -3161,9 +3161,9 @@ Public Class DatePicker
             If EditItem Is Nothing Then
                 Me.BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
             Else
-                EditItem.Host.Controls("InputRuleBold").Enabled = False
-                EditItem.Host.Controls("InputRuleBGColor").Enabled = False
-                EditItem.Host.Controls("RTFSQLStatement").BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
+                EditItem.Host.Control("InputRuleBold").Enabled = False
+                EditItem.Host.Control("InputRuleBGColor").Enabled = False
+                EditItem.Host.Control("RTFSQLStatement").BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
             End If
 
             Return False
@@ -3171,16 +3171,16 @@ Public Class DatePicker
 
         ' Column 1 must be a date (start), column 2 may be a date (end), and column 3 may be a
         ' string or int (ID).
-        If TestTable.Columns(0).DataType = DataTypeEnum.BW2DateTime Then
-            Rule.m_StartDateColumn = TestTable.Columns(0).Name
+        If TestTable.Columns.Column(0).DataType = DataTypeEnum.tDate Then
+            Rule.m_StartDateColumn = TestTable.Columns.Column(0).Name
             If TestTable.Columns.Count > 1 Then
-                If TestTable.Columns(1).DataType = DataTypeEnum.BW2DateTime Then
-                    Rule.m_EndDateColumn = TestTable.Columns(1).Name
+                If TestTable.Columns.Column(1).DataType = DataTypeEnum.tDate Then
+                    Rule.m_EndDateColumn = TestTable.Columns.Column(1).Name
                 End If
             End If
             If TestTable.Columns.Count > 2 Then
-                If TestTable.Columns(2).DataType = DataTypeEnum.String OrElse TestTable.Columns(2).DataType = DataTypeEnum.Int Then
-                    Rule.m_IDColumn = TestTable.Columns(2).Name
+                If TestTable.Columns.Column(2).DataType = DataTypeEnum.tString OrElse TestTable.Columns.Column(2).DataType = DataTypeEnum.tInteger Then
+                    Rule.m_IDColumn = TestTable.Columns.Column(2).Name
                 End If
             End If
         Else
@@ -3188,14 +3188,14 @@ Public Class DatePicker
             If EditItem Is Nothing Then
                 Me.BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
             Else
-                EditItem.Host.Controls("RTFSQLStatement").BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
+                EditItem.Host.Control("RTFSQLStatement").BalloonBox(msg, m_txtTitleBW2StatementError, "msgbox2")
             End If
 
             Return False
         End If
         If EditItem IsNot Nothing Then
-            EditItem.Host.Controls("InputRuleBold").Enabled = True
-            EditItem.Host.Controls("InputRuleBGColor").Enabled = True
+            EditItem.Host.Control("InputRuleBold").Enabled = True
+            EditItem.Host.Control("InputRuleBGColor").Enabled = True
         End If
         Return True
     End Function

@@ -110,7 +110,7 @@ Namespace Controls
                 End If
             End If
 
-            Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(Nothing, Me.Size), ControlState.Enabled, Item.CurrentCaption, Nothing, New TextRenderInfo(TextAlignment.Left, TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
+            Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(Nothing, Me.Size), ControlState.Enabled, Item.CurrentCaption, Nothing, New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
             Try
                 Skin.ControlSkin.DrawImage(Draw, New Rectangle(CInt(CInt(Size.Width - ButtonSize) + 1), 2, 16, 16), "DropDownToolBarButton", buttonState, New IconInfo(IconAlignment.Center, IconAlignment.Center))
             Catch
@@ -162,7 +162,7 @@ Namespace Controls
             m_Input.Font = Skin.ControlSkin.Font
             m_Input.BackColor = Skin.ControlSkin.InputBackColor
 
-            m_Input.BorderStyle = BorderStyle.None
+            m_Input.BorderStyle = System.Windows.Forms.BorderStyle.None
             m_Input.Size = New System.Drawing.Size(m_Size.Width - 4, m_Size.Height - 2)
             m_Input.Location = New System.Drawing.Point(2, 1)
             ' The text starts as SelectedDate in the current culture's short date form.

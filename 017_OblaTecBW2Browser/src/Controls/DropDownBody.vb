@@ -95,7 +95,7 @@ Friend Class DropDownBody
             End If
             If CItem.m_Style = DrawingStyle.IconAndTextList Then
                 ' The caption area leaves out the arrow button and starts one pixel in.
-                Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(New Point(1, 0), New Size(Size.Width - m_ButtonSize, Size.Height)), Nothing, CItem.List.SelectedItem.CurrentCaption, Nothing, New TextRenderInfo(TextAlignment.Left, TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
+                Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(New Point(1, 0), New Size(Size.Width - m_ButtonSize, Size.Height)), Nothing, CItem.List.SelectedItem.CurrentCaption, Nothing, New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
             End If
         End If
 

@@ -149,7 +149,7 @@ Namespace Controls
             Try
 
                 If drawCaption Then
-                    Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(Nothing, Me.Size), buttonState, buttonCaption, buttonIconKey, New TextRenderInfo(TextAlignment.Left, TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
+                    Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(Nothing, Me.Size), buttonState, buttonCaption, buttonIconKey, New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
                 Else
                     Skin.ControlSkin.DrawImage(Draw, New Rectangle(Nothing, Size), buttonIconKey, buttonState, New IconInfo(IconAlignment.Left, IconAlignment.Center))
                 End If

@@ -20,15 +20,15 @@ Public Class EditStreamPropertyItem
     Protected Overrides Sub OnCreate()
         ' Starts at 0. Only ButtonOK and the SaveAndClose menu item set it to 1, so closing the
         ' dialog any other way counts as cancel.
-        Me.Properties.Add("ReturnValue", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNone, 0)
-        Me.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNone, 0)
-        Me.Properties.Add("Datatype", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNone, 0)
+        Me.Properties.Add("ReturnValue", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+        Me.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+        Me.Properties.Add("Datatype", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
         Dim DT As BusinessProperty.BusinessPropertyDataTypeEnum
         Dim LI As New ListItems(DT, False)
         Me.Properties("Datatype").ListItems = LI
         ' A new property defaults to text, so the lookup input starts disabled.
         Me.Properties("Datatype").Value = BusinessProperty.BusinessPropertyDataTypeEnum.tString
-        Me.Properties.Add("BrowseGUID", BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, PropertyInfo.ContentType.ctNone, 0)
+        Me.Properties.Add("BrowseGUID", BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, PropertyInfo.ContentType.ctNormal, 0)
         Me.Properties("BrowseGUID").BrowseGUID = "7bab845a-7270-4a6e-8b33-0b16bb2a8482"
     End Sub
     Protected Overrides Sub OnControlEvent(ByVal sender As OblaTec.BW2Browser.Forms.Control, ByVal e As OblaTec.BW2Browser.Forms.ControlEventArg)
@@ -74,11 +74,11 @@ Public Class EditStreamPropertyItem
     ''' nothing.
     ''' </summary>
     Private Sub ValDatatype()
-        If Not Me.Host Is Nothing AndAlso Not Me.Host.Form Is Nothing Then
-            If CInt(Me.Properties("Datatype").Value) = BusinessProperty.BusinessPropertyDataTypeEnum.tBytes OrElse CInt(Me.Properties("Datatype").Value) = BusinessProperty.BusinessPropertyDataTypeEnum.tUserBytes Then
-                Me.Host.Form.Host.Properties("InputBrowseGUID").Enabled = True
+        If Not Me.Host Is Nothing AndAlso Not Me.Host.GetForm Is Nothing Then
+            If CInt(Me.Properties("Datatype").Value) = BusinessProperty.BusinessPropertyDataTypeEnum.tBytes OrElse CInt(Me.Properties("Datatype").Value) = BusinessProperty.BusinessPropertyDataTypeEnum.tBytes Then
+                Me.Host.Control("InputBrowseGUID").Enabled = True
             Else
-                Me.Host.Form.Host.Properties("InputBrowseGUID").Enabled = False
+                Me.Host.Control("InputBrowseGUID").Enabled = False
             End If
         End If
     End Sub

@@ -51,15 +51,15 @@ Public Class FilterRangeWizard
             ' properties. The value must not be Nothing, because Datatype is read right away.
             Select Case m_FilterInfo.Datatype
                 Case FilterDatatype.Date
-                    Me.Properties.Add("Runtime_Value1", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.None, 0)
-                    Me.Properties.Add("Runtime_Value2", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.None, 0)
+                    Me.Properties.Add("Runtime_Value1", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
+                    Me.Properties.Add("Runtime_Value2", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
 
                 Case FilterDatatype.Number
-                    Me.Properties.Add("Runtime_Value1", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.None, 0)
-                    Me.Properties.Add("Runtime_Value2", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.None, 0)
+                    Me.Properties.Add("Runtime_Value1", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+                    Me.Properties.Add("Runtime_Value2", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
 
                 Case FilterDatatype.Text
-                    Me.Properties.Add("Runtime_Value1", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.None, 0)
+                    Me.Properties.Add("Runtime_Value1", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
             End Select
         End Set
     End Property
@@ -90,12 +90,12 @@ Public Class Filter
         liDataType.Add(2, "GridFilterDatatypeDate")
         liDataType.Add(3, "GridFilterDatatypeText")
 
-        With Properties.Add("Runtime_Type", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, PropertyInfo.ContentType.None, 0)
+        With Properties.Add("Runtime_Type", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, PropertyInfo.ContentType.ctNormal, 0)
             .ListItems = liFilterType
             ' New items (ID 0) skip the copy, since nothing is stored yet.
             If ID <> 0 Then .ManagedValue = Properties("GridFilter_Type").Value
         End With
-        With Properties.Add("Runtime_Datatype", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, PropertyInfo.ContentType.None, 0)
+        With Properties.Add("Runtime_Datatype", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, PropertyInfo.ContentType.ctNormal, 0)
             .ListItems = liDataType
             If ID <> 0 Then .ManagedValue = Properties("GridFilter_Datatype").Value
         End With
@@ -195,8 +195,8 @@ Public Class Filter
                                                                                                                      "properties",
                                                                                                                      "GridFilter_Type",
                                                                                                                      Nothing,
-                                                                                                                     ActionInfo.ActionShowInToolbar.Never,
-                                                                                                                     ActionInfo.ControlActionAvailability.Always)
+                                                                                                                     ActionInfo.ActionShowInToolbar.No,
+                                                                                                                     ActionInfo.ControlActionAvailability.All)
 
             ' The GridFilterType_N keys must match the cases in OnSharedActionInvoke, or the entry
             ' saves without changing the type.
@@ -206,8 +206,8 @@ Public Class Filter
                                                 "properties",
                                                 "",
                                                 Nothing,
-                                                ActionInfo.ActionShowInToolbar.Never,
-                                                ActionInfo.ControlActionAvailability.Always)
+                                                ActionInfo.ActionShowInToolbar.No,
+                                                ActionInfo.ControlActionAvailability.All)
 
             sharedactions.AddSharedActionToMenu(samiFilterType,
                                                 "GridFilterType_2",
@@ -215,8 +215,8 @@ Public Class Filter
                                                 "properties",
                                                 "",
                                                 Nothing,
-                                                ActionInfo.ActionShowInToolbar.Never,
-                                                ActionInfo.ControlActionAvailability.Always)
+                                                ActionInfo.ActionShowInToolbar.No,
+                                                ActionInfo.ControlActionAvailability.All)
 
             sharedactions.AddSharedActionToMenu(samiFilterType,
                                                 "GridFilterType_4",
@@ -224,8 +224,8 @@ Public Class Filter
                                                 "properties",
                                                 "",
                                                 Nothing,
-                                                ActionInfo.ActionShowInToolbar.Never,
-                                                ActionInfo.ControlActionAvailability.Always)
+                                                ActionInfo.ActionShowInToolbar.No,
+                                                ActionInfo.ControlActionAvailability.All)
 
             sharedactions.AddSharedActionToMenu(samiFilterType,
                                                 "GridFilterType_8",
@@ -233,8 +233,8 @@ Public Class Filter
                                                 "properties",
                                                 "",
                                                 Nothing,
-                                                ActionInfo.ActionShowInToolbar.Never,
-                                                ActionInfo.ControlActionAvailability.Always)
+                                                ActionInfo.ActionShowInToolbar.No,
+                                                ActionInfo.ControlActionAvailability.All)
 
             sharedactions.AddSharedActionToMenu(samiFilterType,
                                                 "GridFilterType_16",
@@ -242,8 +242,8 @@ Public Class Filter
                                                 "properties",
                                                 "",
                                                 Nothing,
-                                                ActionInfo.ActionShowInToolbar.Never,
-                                                ActionInfo.ControlActionAvailability.Always)
+                                                ActionInfo.ActionShowInToolbar.No,
+                                                ActionInfo.ControlActionAvailability.All)
 
             sharedactions.AddSeparatorToMenu(mnuProperControlDetailProperty)
 
@@ -280,7 +280,7 @@ Public Class Filter
 
                 If bi Is Nothing OrElse ItemID <> bi.ID Then
                     ' open item
-                    bi = boi.Portal.OpenItem(ItemID, BusinessItem.OpenStyle.Browse, boi)
+                    bi = boi.Portal.OpenItem(ItemID, BusinessItem.OpenStyle.Normal, boi)
                     ' Only an item opened here is closed afterwards. The caller's own item stays
                     ' open.
                     mustClose = True
@@ -343,7 +343,7 @@ Public Class CompactModeFilter
         liFilterType.Add(1, "FilterType_1")
         liFilterType.Add(8, "FilterType_8")
 
-        With Properties.Add("Runtime_Type", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, PropertyInfo.ContentType.None, 0)
+        With Properties.Add("Runtime_Type", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, PropertyInfo.ContentType.ctNormal, 0)
             .ListItems = liFilterType
             If ID <> 0 Then .ManagedValue = Properties("GridFilter_Type").Value
         End With

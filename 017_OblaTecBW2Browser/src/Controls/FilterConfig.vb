@@ -268,23 +268,23 @@ Public Class FilterConfig
         Dim PortalFiltersSelected As List(Of SimpleSQLFilter)
         Dim BrowseFilters As List(Of SimpleSQLFilter)
         Dim Table As New Table
-        Table.Columns.Add("Filter_ID", DataTypeEnum.Long)
-        Table.Columns.Add("Filter_BOID", DataTypeEnum.Long)
-        Table.Columns.Add("Filter_Parent_Filter_ID", DataTypeEnum.Long) 'ID des Parents im Tree
-        Table.Columns.Add("Filter_SortKey", DataTypeEnum.String)
-        Table.Columns.Add("Filter_BrowsePictureKey", DataTypeEnum.String)
+        Table.Columns.Add("Filter_ID", DataTypeEnum.tLong)
+        Table.Columns.Add("Filter_BOID", DataTypeEnum.tLong)
+        Table.Columns.Add("Filter_Parent_Filter_ID", DataTypeEnum.tLong) 'ID des Parents im Tree
+        Table.Columns.Add("Filter_SortKey", DataTypeEnum.tString)
+        Table.Columns.Add("Filter_BrowsePictureKey", DataTypeEnum.tString)
 
-        Table.Columns.Add("Filter_IsSelectable", DataTypeEnum.Boolean)
-        Table.Columns.Add("Filter_Selected", DataTypeEnum.Boolean)
-        Table.Columns.Add("Filter_SelectedBeforeConfig", DataTypeEnum.Boolean)
+        Table.Columns.Add("Filter_IsSelectable", DataTypeEnum.tBoolean)
+        Table.Columns.Add("Filter_Selected", DataTypeEnum.tBoolean)
+        Table.Columns.Add("Filter_SelectedBeforeConfig", DataTypeEnum.tBoolean)
 
 
-        Table.Columns.Add("Filter_FilterID", DataTypeEnum.Long)
-        Table.Columns.Add("Filter_Type", DataTypeEnum.Integer)
-        Table.Columns.Add("Filter_ExtKey", DataTypeEnum.String)
-        Table.Columns.Add("Filter_PictureKey", DataTypeEnum.String)
-        Table.Columns.Add("Filter_Caption", DataTypeEnum.String)
-        Table.Columns.Add("Filter_Tooltip", DataTypeEnum.String)
+        Table.Columns.Add("Filter_FilterID", DataTypeEnum.tLong)
+        Table.Columns.Add("Filter_Type", DataTypeEnum.tInteger)
+        Table.Columns.Add("Filter_ExtKey", DataTypeEnum.tString)
+        Table.Columns.Add("Filter_PictureKey", DataTypeEnum.tString)
+        Table.Columns.Add("Filter_Caption", DataTypeEnum.tString)
+        Table.Columns.Add("Filter_Tooltip", DataTypeEnum.tString)
 
 
         PortalFilters = m_FilterGroups(TG.Name)

@@ -202,9 +202,9 @@ Namespace Controls
         Friend Function GetFiltersAsTable(ByVal Filters As List(Of SimpleSQLFilter)) As Table
             Dim tb As New Table
             With tb
-                .Columns.Add("FilterID", DataTypeEnum.bwNumeric)
-                .Columns.Add("ExtKey", DataTypeEnum.bwText)
-                .Columns.Add("Selected", DataTypeEnum.bwBoolean)
+                .Columns.Add("FilterID", DataTypeEnum.tDecimal)
+                .Columns.Add("ExtKey", DataTypeEnum.tString)
+                .Columns.Add("Selected", DataTypeEnum.tBoolean)
             End With
 
             Dim filtersToStore As New List(Of SimpleSQLFilter)
@@ -1301,8 +1301,8 @@ Namespace Controls
                 Dim IDs() As Long = GetBOMemberIDs(p, sf)
                 If Not IDs Is Nothing AndAlso IDs.Length > 0 Then
                     Dim tb As New Table()
-                    tb.Columns.Add("Key", DataTypeEnum.bwNumeric)
-                    tb.Columns.Add("Caption", DataTypeEnum.bwText)
+                    tb.Columns.Add("Key", DataTypeEnum.tDecimal)
+                    tb.Columns.Add("Caption", DataTypeEnum.tString)
                     tb.Rows.Add(IDs.Length)
                     For ix As Integer = 0 To IDs.GetUpperBound(0)
                         tb.SetValue(ix, "Key", IDs(ix))

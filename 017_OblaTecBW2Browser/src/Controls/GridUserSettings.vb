@@ -25,11 +25,11 @@ Namespace Controls
 
 		Protected Overrides Sub OnCreate()
 			With Properties
-				.Add("OrganizeShowColumns", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.None, 0)
-				.Add("OrganizeGCVisible", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.None, 0)
-				.Add("OrganizeTBShowRecordCount", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.None, 0)
-				.Add("OrganizeFixColumnsCount", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.None, 0)
-				.Add("OrganizeAutosize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.None, 0)
+				.Add("OrganizeShowColumns", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+				.Add("OrganizeGCVisible", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+				.Add("OrganizeTBShowRecordCount", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+				.Add("OrganizeFixColumnsCount", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+				.Add("OrganizeAutosize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
 				Dim Items As New ListItems(True)
 
@@ -37,24 +37,24 @@ Namespace Controls
 				Items.Add(1, "GridShowLinesHorizontal")
 				Items.Add(2, "GridShowLinesVertical")
 				Items.Add(3, "GridShowLinesBoth")
-				.Add("OrganizeShowLines", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.None, 0)
+				.Add("OrganizeShowLines", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 				.Item("OrganizeShowLines").ListItems = Items
 
 				Items = New ListItems(True)
 				Items.Add(0, "GridCollapseStyleAllCollapsed")
 				Items.Add(1, "GridCollapseStyleAllExpanded")
 				Items.Add(2, "GridCollapseStyleUserSetting")
-				.Add("OrganizeCollapseStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.None, 0)
+				.Add("OrganizeCollapseStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 				.Item("OrganizeCollapseStyle").ListItems = Items
 
 				Items = New ListItems(True)
 				Items.Add(0, "GridBehaviourStyleStandard")
 				Items.Add(1, "GridBehaviourStyleSingleExpanded")
-				.Add("OrganizeBehaviourStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.None, 0)
+				.Add("OrganizeBehaviourStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 				.Item("OrganizeBehaviourStyle").ListItems = Items
 
-				.Add("OrganizeSaveUserFilters", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.None, 0)
-				.Add("OrganizeSaveUserSelected", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.None, 0)
+				.Add("OrganizeSaveUserFilters", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+				.Add("OrganizeSaveUserSelected", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
 			End With
 		End Sub

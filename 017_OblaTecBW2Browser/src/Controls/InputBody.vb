@@ -70,7 +70,7 @@ Namespace Controls
                 0, _
                 sText, _
                 Nothing, _
-                New TextRenderInfo(TextAlignment.Left, TextAlignment.Center, Grayed, StringTrimming.EllipsisCharacter), _
+                New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, Grayed, StringTrimming.EllipsisCharacter), _
                 Nothing)
 
             If Showing Then

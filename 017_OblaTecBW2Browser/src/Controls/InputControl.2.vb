@@ -296,7 +296,7 @@ Partial Public Class InputControl
     ''' focus or dispose the box.
     ''' </summary>
     Public Sub UpdateInvalidValue()
-        Dim msg As String = m_Prop.BusinessItem.Details(m_Prop)
+        Dim msg As String = m_Prop.BusinessItem.InvalidProperty(m_Prop) & ""
         If msg = "" Then
             If m_WasInvalidValue Then
                 m_LastValue = ""

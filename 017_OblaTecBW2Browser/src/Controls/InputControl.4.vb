@@ -78,7 +78,7 @@ Partial Public Class InputControl
 
         '  Anzuzeigenden Text bestimmen
         Dim GetContent As Boolean = False
-        If m_Prop IsNot Nothing AndAlso Me.Protection <> Forms.RoleProtector.ProtectionLevel.Invisible Then
+        If m_Prop IsNot Nothing AndAlso Me.Protection <> Forms.RoleProtector.ProtectionLevel.FullProtection Then
 
             ' Bestimmen des Controltypes
             Dim style As String() = New String() {}
@@ -187,7 +187,7 @@ Partial Public Class InputControl
             End If
 
             '  Contenttype-Picture in ControlSkins einhängen, falls kein anderes zuständig ist
-            If m_Prop.ContentType <> PropertyInfo.ContentType.ctText AndAlso Not m_ContentTypePic Is Nothing Then
+            If m_Prop.ContentType <> PropertyInfo.ContentType.ctNormal AndAlso Not m_ContentTypePic Is Nothing Then
                 ' The content type icon is appended after any Browse or DropDown icon.
                 ' m_ContentTypeIndex records its slot, or -1 when there is none.
                 m_ContentTypeIndex = style.Length

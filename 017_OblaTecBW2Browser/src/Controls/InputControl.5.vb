@@ -470,7 +470,7 @@ Namespace Controls
                         End If
                     End If
                 End If
-                If m_Prop.ContentType <> PropertyInfo.ContentType.ctNone Then
+                If m_Prop.ContentType <> PropertyInfo.ContentType.ctNormal Then
                     If m_ContentTypeIndex > -1 Then
                         If x < Size.Width - (m_ContentTypeIndex) * 18 Then
                             If x > Size.Width - (m_ContentTypeIndex + 1) * 18 Then

@@ -272,7 +272,7 @@ Partial Public Class InputControl
 
             ' The converted character replaces the selection. The keystroke is then marked handled
             ' so that the original character is not inserted as well.
-            If m_Prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tString AndAlso m_Mode <> Mode.NeutralCase Then
+            If m_Prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tString AndAlso m_Mode <> Mode.Normal Then
                 If m_Mode = Mode.LowerCase Then
                     m_Input.SelectedText = CStr(e.KeyChar).ToLower(System.Globalization.CultureInfo.CurrentCulture)
                 ElseIf m_Mode = Mode.UpperCase Then
@@ -348,22 +348,22 @@ Partial Public Class InputControl
             If Me.ChangeEveryKey Then
                 Try
                     Dim ca As New ControlEventArg("TextChanged")
-                    ca.Item("Text") = m_Input.Text
-                    ca.Item("SelectionStart") = m_Input.SelectionStart
+                    ca.Argument("Text") = m_Input.Text
+                    ca.Argument("SelectionStart") = m_Input.SelectionStart
                     ' -1 means no new selection was given. If a handler sets it to 0 or more,
                     ' NewSelectionStart and this length are applied. Otherwise the caret returns
                     ' to its old position with nothing selected.
-                    ca.Item("NewSelectionLength") = -1
+                    ca.Argument("NewSelectionLength") = -1
                     Container.RaiseControlEvent(Me, ca)
                     If ca.Handled Then
                         m_OnSetting = True
                         Try
                             m_Input.Text = ca.StringArgument("Text")
-                            If CInt(ca.Item("NewSelectionLength")) >= 0 Then
-                                m_Input.SelectionStart = CInt(ca.Item("NewSelectionStart"))
-                                m_Input.SelectionLength = CInt(ca.Item("NewSelectionLength"))
+                            If CInt(ca.Argument("NewSelectionLength")) >= 0 Then
+                                m_Input.SelectionStart = CInt(ca.Argument("NewSelectionStart"))
+                                m_Input.SelectionLength = CInt(ca.Argument("NewSelectionLength"))
                             Else
-                                m_Input.SelectionStart = CInt(ca.Item("SelectionStart"))
+                                m_Input.SelectionStart = CInt(ca.Argument("SelectionStart"))
                                 m_Input.SelectionLength = 0
                             End If
                             ' Leaving here still runs the Finally, so the flag is reset, but the

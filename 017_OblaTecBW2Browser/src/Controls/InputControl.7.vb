@@ -12,7 +12,7 @@ Namespace Controls
 		Private Sub m_Prop_Changed(sender As BusinessProperty, OldValue As Object) Handles m_Prop.Changed
 			If m_Prop Is Nothing Then Return
 			If m_OnSetting Then
-				If m_Prop.LookUp <> Infos.PropertyInfo.LookUpType.NotUsed AndAlso m_Prop.LookUpKey <> "" AndAlso m_Prop.LookUpDestField <> "" Then
+				If m_Prop.LookUp <> Infos.PropertyInfo.LookUpType.No AndAlso m_Prop.LookUpKey <> "" AndAlso m_Prop.LookUpDestField <> "" Then
 					' Only changes made while m_OnSetting is set copy a lookup value into
 					' LookUpDestField. The info with this fixed GUID supplies the Lookup_BOID that
 					' filters tbw2Lookups.
@@ -160,7 +160,7 @@ Namespace Controls
 		Private Sub m_Prop_Validate(sender As BusinessProperty, ByRef NewValue As Object, ByRef cancel As Boolean) Handles m_Prop.Validate
 			' Case is forced only for strings in LowerCase or UpperCase mode. CurrentCulture rules
 			' apply, so results vary with the user's culture.
-			If m_Mode <> Mode.AllInput AndAlso m_Prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tString Then
+			If m_Mode <> Mode.Normal AndAlso m_Prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tString Then
 				Dim strText As String
 
 				strText = CStr(NewValue)

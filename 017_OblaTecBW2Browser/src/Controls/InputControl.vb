@@ -218,7 +218,7 @@ Partial Public Class InputControl
                 Return False
             ElseIf m_EditOnce AndAlso Not m_Prop.IsEmpty Then
                 Return False
-            ElseIf m_EditOnce AndAlso Not m_Prop.ValueIsFallback(m_Prop.OriginalValue) Then
+            ElseIf m_EditOnce AndAlso Not (m_Prop.IsEmpty(m_Prop.OriginalValue) OrElse Object.Equals(m_Prop.OriginalValue, m_Prop.FallbackDefaultValue)) Then
                 Return False
             Else
                 Return True
@@ -427,7 +427,7 @@ Partial Public Class InputControl
 
             ' A gray font colour is left as it is.
             If Not m_Input.ForeColor.Equals(Color.Gray) Then
-                m_Input.ForeColor = FontColor
+                m_Input.ForeColor = Me.Application.CurrentStyle.Colors.GetColor("SkinFontColor")
             End If
 
 

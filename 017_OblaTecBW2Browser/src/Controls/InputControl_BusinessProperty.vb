@@ -113,7 +113,7 @@ Namespace Controls
 
 
 					' Go beyond character checking if contentType is known
-					If Not .ContentType = PropertyInfo.ContentType.ctNone Then
+					If Not .ContentType = PropertyInfo.ContentType.ctNormal Then
 						' Let's reset the allowing flag
 						Allow = False
 

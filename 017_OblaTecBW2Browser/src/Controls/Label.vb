@@ -74,7 +74,7 @@ Namespace Controls
             Skin.ControlSkin.DrawLabelBackground(Draw, New Rectangle(New Point(), Size), OblaTec.BW2Browser.Skin.ControlState.Normal)
 
             If Not m_CurrentCaption = "" Then
-                If (Not CByte(Protection) = CByte(RoleProtector.ProtectionLevel.None)) OrElse (Container.InEditmode) Then
+                If (Not CByte(Protection) = CByte(RoleProtector.ProtectionLevel.ReadWrite)) OrElse (Container.InEditmode) Then
 
                     Dim rc As New Rectangle(0, 0, Size.Width, Size.Height - 1)
 
@@ -110,9 +110,9 @@ Namespace Controls
 
             ' A borderless label still gets a border when protection is None. Outside edit mode
             ' that border is the protected style, and inside edit mode it is the single style.
-            If (Not CByte(m_BorderStyle) = LabelBorderStyle.none) OrElse (CByte(Protection) = CByte(RoleProtector.ProtectionLevel.None)) Then
+            If (Not CByte(m_BorderStyle) = LabelBorderStyle.none) OrElse (CByte(Protection) = CByte(RoleProtector.ProtectionLevel.ReadWrite)) Then
 
-                If (CByte(Protection) = CByte(RoleProtector.ProtectionLevel.None)) AndAlso (Not Container.InEditmode) Then
+                If (CByte(Protection) = CByte(RoleProtector.ProtectionLevel.ReadWrite)) AndAlso (Not Container.InEditmode) Then
                     Skin.ControlSkin.DrawBorder(Draw, New Rectangle(New Point(), Size), OblaTec.BW2Browser.Skin.ControlState.Normal, OblaTec.BW2Browser.Skin.BorderStyle.BorderProtected)
                 Else
                     Skin.ControlSkin.DrawBorder(Draw, New Rectangle(New Point(), Size), OblaTec.BW2Browser.Skin.ControlState.Normal, OblaTec.BW2Browser.Skin.BorderStyle.BorderSingle)

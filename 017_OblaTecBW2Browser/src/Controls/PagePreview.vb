@@ -171,7 +171,7 @@ Public Class PagePreview
         MyBase.OnLayout()
 
 
-        With CType(Host.Item("PagePreviewControl"), AnyWindowsControl)
+        With CType(Host.Control("PagePreviewControl"), AnyWindowsControl)
             ' The hosting control's own toolbar is hidden, so only the buttons from OnFillToolBar
             ' are shown.
             .ToolBar.Visible = False

@@ -146,7 +146,7 @@ Namespace Controls
 
             ' An unprotected control outside edit mode shows only the protected border and never
             ' the picture.
-            If (CByte(Protection) = CByte(RoleProtector.ProtectionLevel.None)) AndAlso (Not Container.InEditmode) Then
+            If (CByte(Protection) = CByte(RoleProtector.ProtectionLevel.ReadWrite)) AndAlso (Not Container.InEditmode) Then
 
                 Skin.ControlSkin.DrawBorder(Draw, New Rectangle(New Point(), Size), OblaTec.BW2Browser.Skin.ControlState.Normal, OblaTec.BW2Browser.Skin.BorderStyle.BorderProtected)
 

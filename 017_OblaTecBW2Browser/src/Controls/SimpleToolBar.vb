@@ -87,8 +87,8 @@ Public Class SimpleToolBar
         m_ArrangeDrawing = Nothing
         MyBase.OnDispose()
 
-        For Each menuItem In dynamicMenuItems
-            menuItem.Dispose()
+        For Each dynamicItem As IToolbarMenuItem In dynamicMenuItems
+            dynamicItem.Dispose()
         Next
 
     End Sub
@@ -599,7 +599,7 @@ Public Class SimpleToolBar
             Return m_CellCount
         End Get
     End Property
-    Friend ReadOnly Property BaseItem() As MenuItem
+    Friend ReadOnly Property BaseItem() As Tools.MenuItem
         Get
             Return m_MyMenuItem
         End Get
@@ -770,7 +770,7 @@ Public Class SimpleToolBar
                 Else
 
                     ' Do we allow captions?
-                    If TypeOf MenuItem Is BarBody AndAlso Not DirectCast(MenuItem, BarBody).m_DrawCaption OrElse DrawCaptions = DrawCaptionStyle.Never AndAlso MenuItem.Item.CurrentCaption <> "" Then
+                    If TypeOf MenuItem Is BarBody AndAlso Not DirectCast(MenuItem, BarBody).m_DrawCaption OrElse DrawCaptions = DrawCaptionStyle.No AndAlso MenuItem.Item.CurrentCaption <> "" Then
                         If Not TypeOf MenuItem Is InfoBody Then
 
                             ' Yes, do so
@@ -866,7 +866,7 @@ Public Class SimpleToolBar
 
     Public Overrides Sub Add(Key As String, CaptionKey As String, PictureID As String, ToolTipTextKey As String, Optional ShowCaption As Boolean = False, Optional Cell As Integer = 0)
         If Cell < 0 OrElse Cell > m_CellCount - 1 Then Throw New ArgumentException()
-        Dim m = New MenuItem(m_MyMenuItem.Menus, Key, PictureID)
+        Dim m = New Tools.MenuItem(m_MyMenuItem.Menus, Key, PictureID)
         m.SetToolTipTextKey(ToolTipTextKey)
         m.SetCaptionKey(CaptionKey)
         m.m_AddedDirect = True
@@ -889,7 +889,7 @@ Public Class SimpleToolBar
         OnResize(Position, Me.Size)
     End Sub
 
-    Public Overrides Sub Add(Item As MenuItem, Optional ShowCaption As Boolean = False, Optional Cell As Integer = 0)
+    Public Overrides Sub Add(Item As Tools.MenuItem, Optional ShowCaption As Boolean = False, Optional Cell As Integer = 0)
         If Cell < 0 OrElse Cell > m_CellCount - 1 Then Throw New ArgumentException()
         If m_CellCount = 0 Then
             AddCell(True)
@@ -898,13 +898,13 @@ Public Class SimpleToolBar
         OnResize(Position, Size)
     End Sub
 
-    Private Overloads Sub Add(Item As MenuItem, Cell As Integer)
+    Private Overloads Sub Add(Item As Tools.MenuItem, Cell As Integer)
         If m_CellCount = 0 Then
             AddCell(True)
         End If
         m_Cells(Cell).Add(Item)
     End Sub
-    Public Overrides Sub AddAtPosition(Item As MenuItem, Position As Integer, Optional ShowCaption As Boolean = False, Optional Cell As Integer = 0)
+    Public Overrides Sub AddAtPosition(Item As Tools.MenuItem, Position As Integer, Optional ShowCaption As Boolean = False, Optional Cell As Integer = 0)
         If Cell < 0 OrElse Cell > m_CellCount - 1 Then Throw New ArgumentException()
         If m_CellCount = 0 Then
             AddCell(True)
@@ -931,19 +931,19 @@ Public Class SimpleToolBar
         Next
     End Sub
 
-    Public Overrides Sub AddSeparatorAfter(item As MenuItem, Optional cell As Integer = 0)
+    Public Overrides Sub AddSeparatorAfter(item As Tools.MenuItem, Optional cell As Integer = 0)
         Dim i = m_Cells(cell).m_Layout.GetPosition(item)
         m_Cells(cell).m_Layout.AddAtPosition(Nothing, i + 1)
     End Sub
 
 
-    Sub AddAfter(item As MenuItem, itemPosAfter As MenuItem, Optional cell As Integer = 0)
+    Sub AddAfter(item As Tools.MenuItem, itemPosAfter As Tools.MenuItem, Optional cell As Integer = 0)
         Dim i As Integer = m_Cells(cell).m_Layout.GetPosition(itemPosAfter)
         m_Cells(cell).m_Layout.AddAtPosition(item, i + 1)
 
     End Sub
 
-    Public Overrides Sub Remove(item As MenuItem)
+    Public Overrides Sub Remove(item As Tools.MenuItem)
         ' Removal applies only to the layout of the first cell.
         m_Cells(0).m_Layout.Remove(item)
     End Sub
@@ -960,7 +960,7 @@ Public Class SimpleToolBar
         End If
     End Function
 
-    Public Overrides Function GetPosition(item As MenuItem, Optional cell As Integer = 0) As Integer
+    Public Overrides Function GetPosition(item As Tools.MenuItem, Optional cell As Integer = 0) As Integer
         Return m_Cells(cell).m_Layout.GetPosition(item)
     End Function
 
@@ -972,7 +972,7 @@ Public Class SimpleToolBar
 
     Public Overrides Function ContainsMenuItem(key As String) As Boolean
         For cellCounter As Integer = 0 To Me.m_CellCount - 1
-            For Each mi As MenuItem In Me.m_Cells(cellCounter).m_Layout.m_Items
+            For Each mi As Tools.MenuItem In Me.m_Cells(cellCounter).m_Layout.m_Items
                 ' With VB string comparison, a Nothing key equals "", so separator entries match
                 ' an empty key. Unlike Exists, this match is exact and case-sensitive.
                 If (mi?.Key = key) Then Return True
@@ -1048,8 +1048,8 @@ Public Class SimpleToolBar
     Protected Overrides Sub OnMenuItemClick(Key As String, button As MouseButtons)
         ' Configured extra buttons see the click first. The first one that returns True consumes
         ' it.
-        For Each menuItem In dynamicMenuItems
-            If menuItem.OnMenuClick(Key) Then Return
+        For Each dynamicItem As IToolbarMenuItem In dynamicMenuItems
+            If dynamicItem.OnMenuClick(Key) Then Return
         Next
 
         MyBase.OnMenuItemClick(Key, button)
@@ -1059,11 +1059,11 @@ Public Class SimpleToolBar
         MyBase.OnAfterConfiguration()
         Dim toolbarMenuItems As List(Of IToolbarMenuItem) = GetItem(Of IToolbarBuilder)(Nothing).GetItems(Me).ToList()
 
-        For Each menuItem In toolbarMenuItems
+        For Each toolbarItem As IToolbarMenuItem In toolbarMenuItems
             ' Only items that accepted their place are kept, so they get clicks and are disposed
             ' with the toolbar.
-            If menuItem.AddToToolbar(Me) Then
-                dynamicMenuItems.Add(menuItem)
+            If toolbarItem.AddToToolbar(Me) Then
+                dynamicMenuItems.Add(toolbarItem)
             End If
         Next
 

@@ -17,7 +17,7 @@ Namespace Controls
             Public Separator As Boolean
 
             Public Sub New(ByVal _MenuItem As Tools.MenuItem, Optional ByVal _Separator As Boolean = False)
-                StartBarItemID = Guid.NewGuid.ToString
+                StartBarItemID = System.Guid.NewGuid.ToString
                 MenuItem = _MenuItem
                 Separator = _Separator
             End Sub
@@ -101,7 +101,7 @@ Namespace Controls
 
         Private m_DrawBackground As Boolean = True
         Private m_DrawBoard As Boolean = True
-        Private m_VerticalAlignment As Skin.VerticalAlignment = Skin.VerticalAlignment.Bottom
+        Private m_VerticalAlignment As Skin.VerticalAlignment = OblaTec.BW2Browser.Skin.VerticalAlignment.Bottom
 
         Public Sub New(ByVal Container As Forms.ControlContainer)
             MyBase.New(Container)
@@ -139,7 +139,7 @@ Namespace Controls
                 ' ImageInfo doesn't override Equals, so this compares reference identity with the
                 ' instance IsMouseOverItem stored.
                 If ((Not m_HoverItem Is Nothing) AndAlso (m_HoverItem.Equals(m_DrawingInfoItems.Item(i)))) Then
-                    state = Skin.ControlState.Hover
+                    state = OblaTec.BW2Browser.Skin.ControlState.Hover
                 End If
 
                 ' Invisible slots are laid out and magnified but never painted.

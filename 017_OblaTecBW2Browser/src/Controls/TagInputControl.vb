@@ -919,14 +919,14 @@ Namespace Controls
         Public Sub DataRequestFailed(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal ex As System.Exception, ByRef retry As Boolean) Implements IAsyncGetTableConsumer.DataRequestFailed
         End Sub
 
-        Public Event Disposed1() Implements IAsyncGetTableConsumer.Disposed
+        Public Event Disposed1 As IAsyncGetTableConsumer.DisposedEventHandler Implements IAsyncGetTableConsumer.Disposed
 
         Private m_bgGetter As AsyncGetTableProvider = Nothing
         Private m_suspendModify As Boolean = False
         Private m_setModify As Boolean = False
         Private m_readOnly As Boolean = False
 
-        Public ReadOnly Property AsyncGetTableProvider() As AsyncGetTableProvider Implements IAsyncGetTableConsumer.AsyncGetTableProvider
+        Public ReadOnly Property AsyncGetTableProvider() As AsyncGetTableProvider
             <System.Diagnostics.DebuggerStepThrough()> Get
                 If m_bgGetter Is Nothing Then
                     m_bgGetter = New AsyncGetTableProvider(Portal.CurrentInstance)
@@ -937,7 +937,7 @@ Namespace Controls
             End Get
         End Property
 
-        Public Sub AsyncGetTable(ByVal consumer As IAsyncGetTableConsumer, ByVal sql As String, ByVal customObj As Object) Implements IAsyncGetTableConsumer.AsyncGetTable
+        Public Sub AsyncGetTable(ByVal consumer As IAsyncGetTableConsumer, ByVal sql As String, ByVal customObj As Object)
             ' --- A control ppropably only needs one request at a time (only listen to most recent request)
             Me.AsyncGetTableProvider.Reset()
             ' Reset first, so only the most recent request of this control is answered.
@@ -1108,7 +1108,7 @@ Namespace Controls
                     captionHeight = m_MinLines * lineHeight
                     verticalAlignment = TextAlignment.Right
                 End If
-                Me.Skin.ControlSkin.DrawCaption(Draw, captionRect, m_CurrentCaption, state, CType(0, CaptionState), New TextRenderInfo(TextAlignment.Left, verticalAlignment, StringTrimming.EllipsisCharacter))
+                Me.Skin.ControlSkin.DrawCaption(Draw, captionRect, m_CurrentCaption, state, CType(0, CaptionState), New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, CType(verticalAlignment, Global.OblaTec.BW2Browser.Skin.TextAlignment), StringTrimming.EllipsisCharacter))
             End If
             Me.Skin.ControlSkin.DrawInputControl(Draw, New Rectangle(New Point(m_CaptionWidth, 0), New Size(Size.Width - m_CaptionWidth, Size.Height)), captionHeight, state, ControlCaption.RichtextControl)
             If Not Container.Editmode Then
@@ -1160,7 +1160,7 @@ Namespace Controls
                 End If
                 If Not String.IsNullOrEmpty(m_InputText) AndAlso m_Input Is Nothing Then
                     If inputVisible Then
-                        Me.Skin.ControlSkin.DrawText(Draw, New Rectangle(m_TextRect.X + m_LeftInputOffset, m_TextRect.Y, m_TextRect.Width, m_TextRect.Height), m_InputText, CType(0, ControlState), New TextRenderInfo(TextAlignment.Left, TextAlignment.Center, StringTrimming.EllipsisCharacter))
+                        Me.Skin.ControlSkin.DrawText(Draw, New Rectangle(m_TextRect.X + m_LeftInputOffset, m_TextRect.Y, m_TextRect.Width, m_TextRect.Height), m_InputText, CType(0, ControlState), New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter))
                     End If
                 End If
                 If Not m_Input Is Nothing AndAlso m_Input.Visible Then
@@ -2113,7 +2113,7 @@ Namespace Controls
             Dim bItem As BusinessObjects.BusinessItem = Nothing
             Try
 
-                bItem = Me.Container.BusinessItem.OpenItem(ID, CType(Database.BusinessObjectID.OpenStyle.Normal, BusinessObjects.BusinessItem.OpenStyle), Nothing)
+                bItem = Me.Container.BusinessItem.OpenItem(ID, BusinessObjects.BusinessItem.OpenStyle.Normal)
                 BusinessObjects.ObjectActions.AddObjectActions(bItem, BOInfo, ID, mi, New Hashtable, New BusinessObjects.ObjectActions.ObjectActionsRequestContext(False, False, True), Me, Nothing, Nothing)
             Catch ex As Exception
                 ' Ignore errors, just don't add object actions

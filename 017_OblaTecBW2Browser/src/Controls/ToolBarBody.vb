@@ -85,7 +85,7 @@ Namespace Controls
 
             End If
 
-            Me.Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(New Point(0, 0), Size), 0, Item.CurrentCaption, Nothing, New TextRenderInfo(TextAlignment.Left, TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
+            Me.Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(New Point(0, 0), Size), 0, Item.CurrentCaption, Nothing, New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
             'Draw the button
             Try
                 ' An exception from drawing the drop-down arrow is ignored, so a skin that cannot
@@ -284,7 +284,7 @@ Namespace Controls
         ''' </summary>
         ''' <param name="Item"></param>
         ''' <param name="Bar"></param>
-        Friend Sub New(ByVal Item As MenuItem, ByVal Bar As SimpleToolBar)
+        Friend Sub New(ByVal Item As Tools.MenuItem, ByVal Bar As SimpleToolBar)
             MyBase.New(Item, Bar)
         End Sub
 
@@ -373,9 +373,9 @@ Namespace Controls
 
             End If
             If HasCaption Then
-                Me.Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(New Point(0, 0), Size), State, Item.m_CurrentCaption, PictureKey, New TextRenderInfo(TextAlignment.Left, TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
+                Me.Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(New Point(0, 0), Size), State, Item.m_CurrentCaption, PictureKey, New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
             Else
-                Me.Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(New Point(0, 0), Size), State, "", PictureKey, New TextRenderInfo(TextAlignment.Left, TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
+                Me.Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(New Point(0, 0), Size), State, "", PictureKey, New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
             End If
             Try
                 If AdjustToMaxWidth Then

@@ -102,10 +102,10 @@ Namespace Controls
                             ' the next click will perform.
                             If .AreAllSelected Then
                                 .ClearSelection()
-                                CType(sender, GUI.Button).CaptionKey = "SelectAll"
+                                CType(sender, Button).CaptionKey = "SelectAll"
                             Else
                                 .SelectAll()
-                                CType(sender, GUI.Button).CaptionKey = "ClearSelection"
+                                CType(sender, Button).CaptionKey = "ClearSelection"
                             End If
                         End With
                         EditItem.Host("ListFields").Refresh()
@@ -114,10 +114,10 @@ Namespace Controls
                         With DirectCast(DirectCast(EditItem.Host("ListAddedFields"), Tools.List).Value, ListItems)
                             If .AreAllSelected Then
                                 .ClearSelection()
-                                CType(sender, GUI.Button).CaptionKey = "SelectAll"
+                                CType(sender, Button).CaptionKey = "SelectAll"
                             Else
                                 .SelectAll()
-                                CType(sender, GUI.Button).CaptionKey = "ClearSelection"
+                                CType(sender, Button).CaptionKey = "ClearSelection"
                             End If
                         End With
                         EditItem.Host("ListAddedFields").Refresh()
@@ -126,13 +126,13 @@ Namespace Controls
                         ' Browsing is offered only for Equal and NotEqual rules that have a field
                         ' and a default business object.
                         If Me.m_FormatRule IsNot Nothing _
-                                AndAlso Me.m_FormatRule(True) IsNot Nothing _
+                                AndAlso Me.m_FormatRule.Header(True) IsNot Nothing _
                                 AndAlso Me.DefaultBusinessObjectInfo IsNot Nothing _
                                 AndAlso (Me.m_FormatRule.Operator = Controls.Grid.TGRules.RuleOperator.Equal OrElse Me.m_FormatRule.Operator = Controls.Grid.TGRules.RuleOperator.NotEqual) Then
                             If TypeOf Me.DefaultBusinessObjectInfo Is BusinessObjectInfo Then
-                                DirectCast(EditItem, EditGridItem).BrowseProperty(DirectCast(Me.DefaultBusinessObjectInfo, BusinessObjectInfo), Me.m_FormatRule(True).FieldName, "RuleValue1", "InputRuleValue1")
+                                DirectCast(EditItem, EditGridItem).BrowseProperty(DirectCast(Me.DefaultBusinessObjectInfo, BusinessObjectInfo), Me.m_FormatRule.Header(True).FieldName, "RuleValue1", "InputRuleValue1")
                             ElseIf TypeOf Me.DefaultBusinessObjectInfo Is BusinessObjectGroupInfo Then
-                                DirectCast(EditItem, EditGridItem).BrowseProperty(DirectCast(Me.DefaultBusinessObjectInfo, BusinessObjectGroupInfo), Me.m_FormatRule(True).FieldName, Me.m_FormatRule(True).m_TranslateFormat, "ButtonRuleBrowseValue1", "RuleValue1", "InputRuleValue1")
+                                DirectCast(EditItem, EditGridItem).BrowseProperty(DirectCast(Me.DefaultBusinessObjectInfo, BusinessObjectGroupInfo), Me.m_FormatRule.Header(True).FieldName, Me.m_FormatRule.Header(True).m_TranslateFormat, "ButtonRuleBrowseValue1", "RuleValue1", "InputRuleValue1")
                             End If
                         End If
 
@@ -293,7 +293,7 @@ Namespace Controls
                 Dim Context As String = Me.GetStatement("0 = 1", False, Nothing, True, False)
                 If Context <> "" Then
                     Try
-                        NewTI = GetTable(Context)
+                        NewTI = m_Portal.GetTable(Context)
                     Catch ex As Exception
                         ' On failure, or when no statement is built, the list is returned without
                         ' even its blank entry.
@@ -319,13 +319,13 @@ Namespace Controls
                 With NewTI.Columns.Column(i)
                     If Not Result.KeyExists(.Name) Then
                         Select Case .DataType
-                            Case OblaTec.BW2Global.DataTypeEnum.Varchar, OblaTec.BW2Global.DataTypeEnum.LongVarchar, OblaTec.BW2Global.DataTypeEnum.VarWChar, OblaTec.BW2Global.DataTypeEnum.LongVarWChar, OblaTec.BW2Global.DataTypeEnum.wChar
+                            Case OblaTec.BW2Global.DataTypeEnum.tString, OblaTec.BW2Global.DataTypeEnum.tString, OblaTec.BW2Global.DataTypeEnum.tString, OblaTec.BW2Global.DataTypeEnum.tString, OblaTec.BW2Global.DataTypeEnum.tString
                                 ' ColumnType 0 offers non-related wChar and Varchar columns. Types
                                 ' 1 and 2 offer non-ID strings, type 2 also offers non-ID dates,
                                 ' and type 3 offers only non-ID times.
                                 Select Case ColumnType
                                     Case 0  'Attributes
-                                        If (.DataType = OblaTec.BW2Global.DataTypeEnum.wChar OrElse .DataType = OblaTec.BW2Global.DataTypeEnum.Varchar) AndAlso Not .IsRelated Then
+                                        If (.DataType = OblaTec.BW2Global.DataTypeEnum.tString OrElse .DataType = OblaTec.BW2Global.DataTypeEnum.tString) AndAlso Not .IsRelated Then
                                             Result.Add(.Name, .Name)
                                         End If
                                     Case 1, 2  'String
@@ -333,13 +333,13 @@ Namespace Controls
                                             Result.Add(.Name, .Name)
                                         End If
                                 End Select
-                            Case OblaTec.BW2Global.DataTypeEnum.Date
+                            Case OblaTec.BW2Global.DataTypeEnum.tDate
                                 If ColumnType = 2 Then
                                     If Not .IDColumn Then
                                         Result.Add(.Name, .Name)
                                     End If
                                 End If
-                            Case OblaTec.BW2Global.DataTypeEnum.Time
+                            Case OblaTec.BW2Global.DataTypeEnum.tDate
                                 If ColumnType = 3 Then
                                     If Not .IDColumn Then
                                         Result.Add(.Name, .Name)
@@ -377,7 +377,7 @@ Namespace Controls
                     Dim Context As String = Me.GetStatement("0 = 1", False, Nothing, True, False)
                     If Context <> "" Then
                         Try
-                            NewTI = GetTable(Context)
+                            NewTI = m_Portal.GetTable(Context)
 
                             ' The computed column list is rebuilt only on this path. Cube
                             ' statements and the cached table leave it as it was.

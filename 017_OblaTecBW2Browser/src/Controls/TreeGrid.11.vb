@@ -46,11 +46,11 @@ Namespace Controls
                 Dim fd As New TGHeaders.TGHeader(Header)
                 fd.FieldName = Name
                 If Name = Me.m_HierarchicalBW2CodeColumn Then
-                    fd.m_DataType = DataTypeEnum.Text
+                    fd.m_DataType = DataTypeEnum.tString
                 ElseIf Name = Me.m_HierarchicalBW2HasChildrenColumn OrElse Name = m_ItemLockedColumnName Then
-                    fd.m_DataType = DataTypeEnum.Boolean
+                    fd.m_DataType = DataTypeEnum.tBoolean
                 ElseIf IsInternalColumn(Name) Then
-                    fd.m_DataType = DataTypeEnum.Boolean
+                    fd.m_DataType = DataTypeEnum.tBoolean
                 ElseIf Me.m_SQL.Trim() = "" OrElse m_Table.IsExtractedStreamTable Then
                     fd.m_DataType = m_Table.Columns.Column(Name).DataType
                 Else
@@ -103,7 +103,7 @@ Namespace Controls
                     fd.SetWidth(TGHeaders.TGHeader.m_DefaultMinimumWidth)
                     fd.m_Alignment = TextAlignment.Center
                 Else
-                    If fd.m_DataType = DataTypeEnum.Boolean Then
+                    If fd.m_DataType = DataTypeEnum.tBoolean Then
                         fd.m_Alignment = TextAlignment.Center
                         fd.m_PictureBehaviour = PictureBehaviour.TrueFalse
                     End If
@@ -124,8 +124,8 @@ Namespace Controls
                     ' translated IDs show text.
                     If fd.Translation = "" Then
                         Select Case fd.m_DataType
-                            Case DataTypeEnum.Int32, DataTypeEnum.Int64, _
-                                 DataTypeEnum.Single, DataTypeEnum.Double, DataTypeEnum.Decimal, DataTypeEnum.Currency
+                            Case DataTypeEnum.tInteger, DataTypeEnum.tLong, _
+                                 DataTypeEnum.tDouble, DataTypeEnum.tDouble, DataTypeEnum.tDecimal, DataTypeEnum.tDecimal
                                 fd.m_Alignment = TextAlignment.Right
                         End Select
                     End If
@@ -162,8 +162,8 @@ Namespace Controls
                 Dim RemoveList As New ArrayList
                 For Index As Integer = 0 To m_Rules.Count - 1
                     With m_Rules(Index)
-                        If Not .Headers(True) Is Nothing Then
-                            With .Headers(True)
+                        If Not .Header(True) Is Nothing Then
+                            With .Header(True)
                                 ' A rule matches by translated name when its header has one,
                                 ' otherwise by field name.
                                 If .m_TranslatedName = "" Then
@@ -360,14 +360,14 @@ Namespace Controls
         ''' ID-list check.
         ''' </summary>
         Private Function IsTranslateableField(ByVal h As TGHeaders.TGHeader) As Boolean
-            If h.m_DataType = DataTypeEnum.Picture Then
+            If h.m_DataType = DataTypeEnum.tByteArray Then
                 Return True
             ElseIf h.FieldName.EndsWith("_ID", StringComparison.InvariantCultureIgnoreCase) OrElse _
             h.FieldName.EndsWith("_BOID", StringComparison.InvariantCultureIgnoreCase) Then
-                If h.m_DataType = DataTypeEnum.Int64 OrElse h.m_DataType = DataTypeEnum.Int32 Then Return True
+                If h.m_DataType = DataTypeEnum.tLong OrElse h.m_DataType = DataTypeEnum.tInteger Then Return True
             End If
             If IsIDList(h.FieldName) Then
-                If h.m_DataType = DataTypeEnum.Text Then Return True
+                If h.m_DataType = DataTypeEnum.tString Then Return True
             End If
             Return False
         End Function
@@ -377,11 +377,11 @@ Namespace Controls
             ' below.
             o.Add("", "")
             Select Case h.m_DataType
-                Case DataTypeEnum.Boolean
+                Case DataTypeEnum.tBoolean
                     o.Add("True/False", "True/False")
                     o.Add("Yes/No", "Yes/No")
                     o.Add("On/Off", "On/Off")
-                Case DataTypeEnum.Date
+                Case DataTypeEnum.tDate
                     o.Add("ddd dd.MM.yyyy", "ddd dd.MM.yyyy")
                     o.Add("ddd dd.MM.yyyy HH:mm", "ddd dd.MM.yyyy HH:mm")
                     o.Add("Short Date", "Short Date")
@@ -392,8 +392,8 @@ Namespace Controls
                     o.Add("Medium Time", "Medium Time")
                     o.Add("Long Time", "Long Time")
                     o.Add(m_OptionalTime, m_OptionalTime)
-                Case DataTypeEnum.Int32, DataTypeEnum.Int64, _
-                DataTypeEnum.Single, DataTypeEnum.Double, DataTypeEnum.Decimal, DataTypeEnum.Currency
+                Case DataTypeEnum.tInteger, DataTypeEnum.tLong, _
+                DataTypeEnum.tDouble, DataTypeEnum.tDouble, DataTypeEnum.tDecimal, DataTypeEnum.tDecimal
                     o.Add("#,##0.##", "#,##0.##")
                     o.Add("#,##0.00", "#,##0.00")
                     o.Add("General Number", "General Number")

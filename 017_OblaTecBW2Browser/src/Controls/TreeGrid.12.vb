@@ -61,14 +61,14 @@ Namespace Controls
             'TreeGrid Rules
             For indexItem As Integer = 0 To m_Rules.Count - 1
                 Dim rule As TGRules.TGRule = m_Rules.Item(indexItem)
-                If rule(True) IsNot Nothing Then WriteSearchTextToColumn(Text, rule(True).FieldName, UsedColumns)
+                If rule.Header(True) IsNot Nothing Then WriteSearchTextToColumn(Text, rule.Header(True).FieldName, UsedColumns)
                 If rule.ApplyColumn IsNot Nothing Then WriteSearchTextToColumn(Text, rule.ApplyColumn.FieldName, UsedColumns)
             Next
 
             ' TreeGrid Filter Controls
             For i As Integer = 0 To m_FilterControls.Count - 1
                 ' Every item must be a FilterControl. Any other type throws InvalidCastException.
-                Dim Control As Filters.FilterControl = CType(m_FilterControls.Item(i), Filters.FilterControl)
+                Dim Control As Grid.Filters.FilterControl = CType(m_FilterControls.Item(i), Grid.Filters.FilterControl)
                 If Control.Header IsNot Nothing Then WriteSearchTextToColumn(Text, Control.Header.FieldName, UsedColumns)
                 If Control.Prop IsNot Nothing Then WriteSearchTextToColumn(Text, Control.Prop.Name, UsedColumns)
                 WriteSearchTextToColumn(Text, Control.Translation, UsedTranslations)
@@ -79,13 +79,13 @@ Namespace Controls
 
             ' TreeGrid List Filters
             For i As Integer = 0 To m_ListFilters.Count - 1
-                Dim Filter As Filters.ListFilters.ListFilter = m_ListFilters.Item(i)
+                Dim Filter As Grid.Filters.ListFilters.ListFilter = m_ListFilters.Item(i)
                 WriteSearchTextToText(Text, Filter.Statement)
             Next
 
             ' TreeGrid Table Filters
             For i As Integer = 0 To m_FilterLayout.Count - 1
-                Dim Filter As Filters.TableFilters.TableFilterItem = m_FilterLayout.Item(i)
+                Dim Filter As Grid.Filters.TableFilters.TableFilterItem = m_FilterLayout.Item(i)
                 WriteSearchTextToColumn(Text, Filter.Field, UsedColumns)
             Next
 
@@ -321,12 +321,12 @@ Namespace Controls
                 Dim resultNullMinTop As Integer = Integer.MaxValue
 
                 For i As Integer = 0 To m_FilterControls.Count - 1
-                    Dim filterControl As Filters.FilterControl = CType(m_FilterControls(i), Filters.FilterControl)
+                    Dim filterControl As Grid.Filters.FilterControl = CType(m_FilterControls(i), Grid.Filters.FilterControl)
                     resultNullMinTop = Math.Min(resultNullMinTop, filterControl.m_Top)
                 Next
 
                 For i As Integer = 0 To m_FilterControls.Count - 1
-                    Dim filterControl As Filters.FilterControl = CType(m_FilterControls(i), Filters.FilterControl)
+                    Dim filterControl As Grid.Filters.FilterControl = CType(m_FilterControls(i), Grid.Filters.FilterControl)
                     filterControl.m_Top -= resultNullMinTop
                 Next
             End If
@@ -358,7 +358,7 @@ Namespace Controls
             ' example, 3 gives 0..2, and 0 gives no iterations.
             Dim Count As Integer = Reader.ReadInt32 - 1
             For i As Integer = 0 To Count
-                Dim FilterControl As Filters.FilterControl = New Filters.FilterControl(Me)
+                Dim FilterControl As Grid.Filters.FilterControl = New Grid.Filters.FilterControl(Me)
                 ' The input control is attached before reading, so ReadFromStream works on a
                 ' control that already exists.
                 FilterControl.Control = CType(m_App.Controls.CreateInstance("InputControl", Me), InputControl)
@@ -427,14 +427,14 @@ Namespace Controls
             Else
                 'Filters not related to columns
                 Dim filterControlArray As New ArrayList
-                For Each fc As Filters.FilterControl In m_FilterControls
+                For Each fc As Grid.Filters.FilterControl In m_FilterControls
                     If fc.Header Is Nothing Then
                         filterControlArray.Add(fc)
                     End If
                 Next
                 Writer.Write(filterControlArray.Count)
                 If filterControlArray.Count > 0 Then
-                    For Each fc As Filters.FilterControl In filterControlArray
+                    For Each fc As Grid.Filters.FilterControl In filterControlArray
                         fc.WriteToStream(Writer)
                     Next
                 End If

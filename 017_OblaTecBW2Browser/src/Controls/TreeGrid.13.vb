@@ -75,7 +75,7 @@ Implements Infos.IUpdatableGridInfo
             ' From version 18 the header lists depend on style. OLAP streams hold no column
             ' headers and no sort infos.
             Select Case m_Style
-                Case StyleTypes.Normal, StyleTypes.Tooltip
+                Case StyleTypes.Normal, StyleTypes.Normal
                     ReadVeryOldHeaders(m_ColumnHeaders, Reader)
                     ReadVeryOldHeaders(m_RowGCHeaders, Reader)
                     ReadVeryOldHeaders(m_PoolHeaders, Reader)

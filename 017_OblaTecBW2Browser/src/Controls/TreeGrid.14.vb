@@ -269,12 +269,12 @@ Partial Public Class TreeGrid
 		' The filter bar is tried before the standard toolbar. If neither has an enabled search
 		' box, the result is False.
 		If m_TB_FilterBar IsNot Nothing AndAlso m_TB_FilterBar.Visible AndAlso m_TB_FilterBar.Exists("SearchText") Then
-			Dim MI As MenuItem = m_TB_FilterBar("SearchText")
+			Dim MI As MenuItem = m_TB_FilterBar.Item("SearchText")
 			If MI.Enabled Then
 				' Search text from the browse layout replaces the box's text only when it is not
 				' empty.
 				If Search <> "" Then DirectCast(MI, InputMenuItem).Text = Search
-				CType(m_TB_FilterBar.Item(0).GetItemByKey(MI.Key), InputBody).SetFocus()
+				CType(m_TB_FilterBar.Cell(0).GetItemByKey(MI.Key), InputBody).SetFocus()
 				Return True
 			End If
 		ElseIf m_TB_Standard IsNot Nothing AndAlso m_TB_Standard.Visible AndAlso m_TB_Standard.Exists("SearchText") Then

@@ -76,7 +76,7 @@ Partial Public Class TreeGrid
                 Else
                     'if flat then don't do refresh data
                     'see if the column already exists
-                    If m_Table.Columns.Item(Mhs.Header.FieldName) Then
+                    If m_Table.Columns(Mhs.Header.FieldName) Then
                         ' IDs are captured before nodes are rebuilt so the same rows can be
                         ' reselected afterwards.
                         CurIDs = GetCurrentIDs()
@@ -400,7 +400,7 @@ Partial Public Class TreeGrid
                                     ' The strip between the previous level's indent and this
                                     ' level's indent is the expander area of the row.
                                     Dim PrevRowIndentWithSpace As Integer = GetRowIndention(ClickedRowHeader.m_Node.Level - 1)
-                                    Dim UsesSpace As Boolean = m_DrawingStyle = DrawingStyleTypes.Hierarchy OrElse _
+                                    Dim UsesSpace As Boolean = m_DrawingStyle = DrawingStyleTypes.OutlookAndHierarchy OrElse _
                                      m_DrawingStyle = DrawingStyleTypes.OutlookAndHierarchy
                                     For II As Integer = 0 To m_VisibleColumnsHeaders.Count - 1
                                         ' On Outlook level 1 rows the first column matches
@@ -654,7 +654,7 @@ Partial Public Class TreeGrid
             If IsGridShowingDocuments() Then
                 Dim selItems(value.GetUpperBound(0)) As PortalDocumentDataObject.SelectedItem
                 For idx As Integer = 0 To value.GetUpperBound(0)
-                    Dim pfil As Portal = Portal.CurrentInstance
+                    Dim pfil As TreeGrid = Me
                     Dim document_index As Integer = pfil.InnerTable.GetRowIndex(value(idx), "Document_ID")
                     If CBool(pfil.InnerTable.GetValue(document_index, "Document_IsArchived")) Then
                         Container.BusinessItem.ShowInformation(Of IInteractive)("DocumentDragDrop.Archived", "Prime", True, Nothing)

@@ -39,7 +39,7 @@ Partial Public Class TreeGrid
         Dim prefixIcon As Bitmap = Nothing
         Dim postfixText As String = ""
         Dim formattedText As String = ""
-        Dim header As TGHeaders.TGHeader = m_CellHeader
+        Dim header As Grid.TGHeaders.TGHeader = m_CellHeader
 
         If m_CellRow IsNot Nothing Then
             rowIndex = m_CellRow.m_Node.DataLink
@@ -107,7 +107,7 @@ Partial Public Class TreeGrid
         Dim prefixIcon As Bitmap = Nothing
         Dim postfixText As String = ""
         Dim formattedText As String = ""
-        Dim header As TGHeaders.TGHeader = m_CellHeader
+        Dim header As Grid.TGHeaders.TGHeader = m_CellHeader
 
         If m_CellRow IsNot Nothing Then
             rowIndex = m_CellRow.m_Node.DataLink
@@ -175,8 +175,8 @@ Partial Public Class TreeGrid
     ''' Raises DragLeave for the old target and DragEnter for the new one, then sets the cursor and
     ''' m_DropIntention.
     ''' </summary>
-    Private Sub RaiseDragLeaveAndEnter(ByVal OldTarget As TGHeaders.TGHeader, ByVal NewTarget As TGHeaders.TGHeader,
-                                       ByVal Source As TGHeaders.TGHeader)
+    Private Sub RaiseDragLeaveAndEnter(ByVal OldTarget As Grid.TGHeaders.TGHeader, ByVal NewTarget As Grid.TGHeaders.TGHeader,
+                                       ByVal Source As Grid.TGHeaders.TGHeader)
         Dim boidOfSource As Long
         Dim boidOfTarget As Long
         Dim boidOfOldTarget As Long
@@ -763,7 +763,7 @@ Partial Public Class TreeGrid
         Dim sum As Integer = 0
 
         If m_Style = StyleTypes.OLAP Then
-            Dim node As Node = m_ColNodes.Item(0)
+            Dim node As Grid.TGNodes.Node = m_ColNodes.Item(0)
             ' CInt(True) is -1 in Visual Basic, so Math.Abs turns each Boolean into 1 or 0. The
             ' children count only when the root column node is expanded, and the right border only
             ' when the vertical bar is hidden.
@@ -838,7 +838,7 @@ Partial Public Class TreeGrid
         Dim oldScrollVertical As Boolean = m_ScrollV.Visible
         Dim sum As Integer = 0
 
-        Dim rowNode As Node = m_RowNodes.Item(0)
+        Dim rowNode As Grid.TGNodes.Node = m_RowNodes.Item(0)
         If m_Style = StyleTypes.OLAP Then
             ' The same Boolean-to-1-or-0 step applies here: children are added only when the root
             ' row node is expanded.
@@ -896,7 +896,7 @@ Partial Public Class TreeGrid
             Exit Sub
         End If
 
-        Dim i As Integer = m_RowNodes.Item(0).Children.Item(0)
+        Dim i As Integer = m_RowNodes(0).Children(0)
         Dim j As Integer
         ' Node index 0 is the root, so an index of 0 or less ends the walk.
         Do While i > 0 AndAlso m_RowNodes.Item(i).DataLink <> m_Table.CurrentRowIndex

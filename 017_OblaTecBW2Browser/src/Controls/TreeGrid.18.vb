@@ -289,13 +289,13 @@ Namespace Controls
             End Get
         End Property
 
-        Public ReadOnly Property ToolBar As Tools.ToolBar
+        Public ReadOnly Property ToolBar As ToolBar
             Get
                 Return m_TB_Standard
             End Get
         End Property
 
-        Public ReadOnly Property FilterToolbar As FilterToolbar
+        Public ReadOnly Property FilterToolbar As FilterToolbar Implements IFilterable.FilterToolbar
             Get
                 Return m_TB_FilterBar
             End Get

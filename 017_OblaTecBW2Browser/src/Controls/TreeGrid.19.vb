@@ -137,8 +137,8 @@ Partial Public Class TreeGrid : Inherits OblaTec.BW2Browser.Forms.Control
 	Private Sub AddDropDownButton_AutosizeOLAPColumns(MenuItem As MenuItem)
 		'autoset column sizes list
 		Dim dropdownmenu As MenuItem = New Menus(Container.BusinessItem, False).Add("DropDownColumnSizeMenuItems")
-		dropdownmenu.Add(CStr(AutosizeOLAPColumns.FitSmallestColumnWidth), "FitToDefaultColumnWidth", "FitToDefaultColumnWidth", "FitToDefaultColumnWidth")
-		dropdownmenu.Add(CStr(AutosizeOLAPColumns.FitBiggestColumnWidth), "FitToMaxColumnWidth", "FitToMaxColumnWidth", "FitToMaxColumnWidth")
+		dropdownmenu.Add(CStr(AutosizeOLAPColumns.ToDefault), "FitToDefaultColumnWidth", "FitToDefaultColumnWidth", "FitToDefaultColumnWidth")
+		dropdownmenu.Add(CStr(AutosizeOLAPColumns.ToMax), "FitToMaxColumnWidth", "FitToMaxColumnWidth", "FitToMaxColumnWidth")
 
 		Dim selected As MenuItem = Nothing
 		' The current width setting is preselected only if it is one of the two fit options.

@@ -59,7 +59,7 @@ Partial Public Class TreeGrid
 						' configured, the Create permission alone decides.
 						Dim new_Button_Test As Boolean = m_TB_AddedItems.Contains("new") OrElse m_ContextMenu_AddedItems.Contains("new")
 						If m_Portal.ConfigurationInfo.BusinessObjectInfos.Exists(Me.DefaultBusinessObjectGUID) Then
-							new_Button_Test = MyBase.HasPermissionStatic(Nortavex.ObjectModel.ItemPermission.Create)
+							new_Button_Test = Me.HasPermissionStatic(Nortavex.ObjectModel.ItemPermission.Create)
 						ElseIf Me.m_IsEmptyDropDownNewItem Then
 							new_Button_Test = False
 						End If
@@ -68,7 +68,7 @@ Partial Public Class TreeGrid
 						' what is used.
 						Result = Me.QueryMenuItemControlEvent(Key, ok, False, False)
 					Case "OpenItem"
-						Dim Open_Button_Test As Boolean = (m_TB_AddedItems.Contains("open") OrElse m_ContextMenu_AddedItems.Contains("open")) AndAlso MyBase.HasPermissionStatic(Nortavex.ObjectModel.ItemPermission.Read)
+						Dim Open_Button_Test As Boolean = (m_TB_AddedItems.Contains("open") OrElse m_ContextMenu_AddedItems.Contains("open")) AndAlso Me.HasPermissionStatic(Nortavex.ObjectModel.ItemPermission.Read)
 						Dim ok As Boolean = If(Not buttonOpenEnabled, False, Open_Button_Test)
 						' The query event is raised only when there are rows and the open button
 						' passed its test; otherwise the computed state is returned directly.
@@ -82,7 +82,7 @@ Partial Public Class TreeGrid
 							Result = ok
 						End If
 					Case "DeleteItem", "Remove"
-						Dim Remove_Button_Test As Boolean = (m_TB_AddedItems.Contains("remove") OrElse m_ContextMenu_AddedItems.Contains("remove")) AndAlso MyBase.HasPermissionStatic(Nortavex.ObjectModel.ItemPermission.Delete)
+						Dim Remove_Button_Test As Boolean = (m_TB_AddedItems.Contains("remove") OrElse m_ContextMenu_AddedItems.Contains("remove")) AndAlso Me.HasPermissionStatic(Nortavex.ObjectModel.ItemPermission.Delete)
 						Dim ok As Boolean = (HasSQLSelect OrElse buttonOpenEnabled) AndAlso (Remove_Button_Test AndAlso (Not [ReadOnly])) AndAlso Not Me.ROByParent()
 						If HasRows Then
 							If Remove_Button_Test Then
@@ -388,7 +388,7 @@ Partial Public Class TreeGrid
 
 			Dim Text As String = ""
 			If UseValueFormat Then
-				Text = MyBase.GetFormattedText(RawText, Column.ValueFormat(False), -1, False)
+				Text = Me.GetFormattedText(RawText, Column.ValueFormat(False), -1, False)
 			Else
 				Try
 					' If the value cannot be converted, Text stays empty.

@@ -42,7 +42,7 @@ Partial Public Class TreeGrid
         ' Row found:
         If Y > VisibleRow.m_Rect.Top AndAlso Y < VisibleRow.m_Rect.Bottom Then
           For ColIndex As Integer = 0 To m_VisibleColumnsHeaders.Count - 1
-            Dim VisibleColumn As TGHeaders.TGHeader = Me.m_VisibleColumnsHeaders.Item(CLng(ColIndex))
+            Dim VisibleColumn As TGHeaders.TGHeader = Me.m_VisibleColumnsHeaders.Item(CInt(ColIndex))
             ' To get the size:
             Dim ColSpan As Integer = Me.GetColumnWidth(VisibleColumn, VisibleRow)
             ' The hit test uses the width from GetColumnWidth rather than the header rectangle, so
@@ -60,7 +60,7 @@ Partial Public Class TreeGrid
                   End If
                 End If
 
-                If VisibleColumn.m_PictureBehaviour = PictureBehaviour.Text AndAlso VisibleColumn.m_DataType <> BW2Global.DataTypeEnum.Boolean Then
+                If VisibleColumn.m_PictureBehaviour = PictureBehaviour.none AndAlso VisibleColumn.m_DataType <> BW2Global.DataTypeEnum.tBoolean Then
                   ' To get information about links:
                   Dim Text As String = Me.GetText(VisibleColumn, VisibleRow, False, "", True)
                   Dim TextWidth As Integer = Me.GetTextWidth(VisibleColumn, VisibleRow, Text)
@@ -105,7 +105,7 @@ Partial Public Class TreeGrid
                     m_TooltipPart = TGHeaders.TGHeader.Part.Prefix
                   Else
                     If Me.IsTooltipShown(VisibleColumn, VisibleRow, TGHeaders.TGHeader.Part.Normal) = False Then
-                      If VisibleColumn.m_PictureBehaviour = PictureBehaviour.Text Then
+                      If VisibleColumn.m_PictureBehaviour = PictureBehaviour.none Then
                         ' Idlist?
                         If IsIDList(VisibleColumn.FieldName) AndAlso _
                           (String.Equals(VisibleColumn.m_TranslateFormat, "short", StringComparison.InvariantCultureIgnoreCase) OrElse _
@@ -142,7 +142,7 @@ Partial Public Class TreeGrid
                             ShowTooltip(Text, TextWidth, HoleWidth, VisibleColumn, VisibleRow, True, False)
                           End If
                         Else
-                          If VisibleColumn.m_DataType = BW2Global.DataTypeEnum.DateTime AndAlso String.Equals(VisibleColumn.ValueFormat(False), "short date", StringComparison.InvariantCultureIgnoreCase) Then
+                          If VisibleColumn.m_DataType = BW2Global.DataTypeEnum.tDate AndAlso String.Equals(VisibleColumn.ValueFormat(False), "short date", StringComparison.InvariantCultureIgnoreCase) Then
                             ShowDateTooltip(VisibleColumn, VisibleRow)
                           Else
                             'Show link if is in other column
@@ -176,7 +176,7 @@ Partial Public Class TreeGrid
                   If ShowLink = False AndAlso VisibleColumn.PostfixColumn IsNot Nothing Then
                     ShowLink = Me.CheckForLink(VisibleColumn.PostfixColumn, VisibleRow, Text, TextWidth, PrefixIconWidth, RowIndention, X, Y, CellRect)
                   End If
-                ElseIf (VisibleColumn.m_PictureBehaviour = PictureBehaviour.TrueFalse OrElse VisibleColumn.m_DataType = BW2Global.DataTypeEnum.Boolean) Then
+                ElseIf (VisibleColumn.m_PictureBehaviour = PictureBehaviour.TrueFalse OrElse VisibleColumn.m_DataType = BW2Global.DataTypeEnum.tBoolean) Then
 
                   Dim Picture As Bitmap = Me.GetPicture(VisibleColumn, VisibleRow)
                   If Picture IsNot Nothing Then
@@ -244,7 +244,7 @@ Partial Public Class TreeGrid
             If m_ScrollV.Visible Then Width -= m_ScrollV.Rect.Width
             ' The row tooltip is shown only when the pointer moves to a different row.
             If m_TooltipRow IsNot VisibleRow Then
-              If VisibleRow.m_PictureBehaviour = PictureBehaviour.Text Then
+              If VisibleRow.m_PictureBehaviour = PictureBehaviour.none Then
                 ShowTooltip(RowGC, VisibleRow, VisibleRow.m_Node.SortKey, Width, True, True)
               Else
                 Container.ToolTipTextDeActivate()
@@ -295,7 +295,7 @@ Partial Public Class TreeGrid
       ' No Value no link
       If m_LinkValue = "" Then
         ShowLink = False
-      ElseIf VisibleColumn.m_PictureBehaviour = PictureBehaviour.Text Then
+      ElseIf VisibleColumn.m_PictureBehaviour = PictureBehaviour.none Then
         ' Idlist?
         Dim PrefixIconXPos As Integer = 0
         ShowLink = Me.IsHover(X, Y, TGHeaders.TGHeader.Part.Normal, CellRect, RowIndention, VisibleColumn, VisibleRow, TextWidth, PrefixIconWidth, 0, -1, True, PrefixIconXPos)
@@ -323,7 +323,7 @@ Partial Public Class TreeGrid
   ' Used to evaluate True/False values
   Friend Function IsValueTrue(ByVal DataType As BW2Global.DataTypeEnum, ByVal Value As Object) As Boolean
     Select Case DataType
-      Case Is <= BW2Global.DataTypeEnum.Double
+      Case Is <= BW2Global.DataTypeEnum.tDouble
         If CDbl(Value) = 0 Then
           Return False
         Else
@@ -372,9 +372,9 @@ Partial Public Class TreeGrid
 
       ' Alignment
       Select Case VisibleColumn.m_Alignment
-        Case Forms.TextAlignment.Center
+        Case TextAlignment.Center
           XPos += CInt(CellRect.Width / 2 - HoleWidth / 2) + (HoleWidth - Width)
-        Case Forms.TextAlignment.Right
+        Case TextAlignment.Right
           XPos += CellRect.Width - Width
           If IsText Then XPos -= m_TextOffset.X
         Case Else
@@ -384,9 +384,9 @@ Partial Public Class TreeGrid
       End Select
     Else
       Select Case VisibleColumn.m_Alignment
-        Case Forms.TextAlignment.Center
+        Case TextAlignment.Center
           XPos += CInt(CellRect.Width / 2 - HoleWidth / 2)
-        Case Forms.TextAlignment.Right
+        Case TextAlignment.Right
           XPos += CellRect.Width - HoleWidth
           If IsText Then XPos -= m_TextOffset.X
         Case Else
@@ -417,11 +417,11 @@ Partial Public Class TreeGrid
   Private Function GetCachePropertyDatatype(ByVal TranslateFormat As String) As BW2Global.DataTypeEnum
     Try
       If TranslateFormat = "" Then
-        Return BW2Global.DataTypeEnum.String
+        Return BW2Global.DataTypeEnum.tString
       Else
         Select Case TranslateFormat.ToLower(CultureInfo.InvariantCulture)
           Case "short", "medium", "long", "dropdown", "picturename"
-            Return BW2Global.DataTypeEnum.String
+            Return BW2Global.DataTypeEnum.tString
           Case Else
             TranslateFormat = Replace(TranslateFormat, "[{", "")
             TranslateFormat = Replace(TranslateFormat, "}]", "")
@@ -460,12 +460,12 @@ Partial Public Class TreeGrid
                 End Try
               End If
             End If
-            Return BW2Global.DataTypeEnum.String
+            Return BW2Global.DataTypeEnum.tString
         End Select
       End If
     Catch ex As System.Exception
       Me.TraceError(ex)
-      Return BW2Global.DataTypeEnum.String
+      Return BW2Global.DataTypeEnum.tString
     End Try
   End Function
 

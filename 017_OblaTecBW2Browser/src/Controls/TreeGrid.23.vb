@@ -304,13 +304,13 @@ Namespace Controls
                     Else
                         tmpColtype = m_Table.Columns.Column(ActualIDColumn).DataType
                         Select Case tmpColtype
-                            Case DataTypeEnum.Long, DataTypeEnum.BusinessObjectID
+                            Case DataTypeEnum.tLong, DataTypeEnum.tInteger
                                 ID = CLng(ORIDGUID)
                                 ' An ID of 0 is not translated and keeps the text formatted above.
                                 If ID <> 0 Then
                                     DisplayValue = CStr(m_Portal.Cache.GetTranslationTree(VisibleColumn.Translation).Translate(ID))
                                 End If
-                            Case DataTypeEnum.BusinessObjectGUIDList
+                            Case DataTypeEnum.tString
                                 IDGUID = CStr(ORIDGUID)
                                 ID = m_Portal.ConfigurationInfo.GetIDFromGUID(IDGUID)
                                 If ID <> 0 Then
@@ -594,14 +594,14 @@ Namespace Controls
                     End If
                 Else
                     Select Case m_Table.Columns.Column(ActualIDColumn).DataType
-                        Case DataTypeEnum.BusinessObjectGUIDList
+                        Case DataTypeEnum.tString
                             Dim IDGUID As String = CStr(ORIDGUID)
                             Dim ID As Long
                             ID = m_Portal.ConfigurationInfo.GetIDFromGUID(IDGUID)
                             If Not ID = 0 Then
                                 Result = m_Portal.Cache.GetTranslationTree(VisibleColumn.Translation).Translate(ID)
                             End If
-                        Case DataTypeEnum.Long, DataTypeEnum.BusinessObjectID
+                        Case DataTypeEnum.tLong, DataTypeEnum.tInteger
                             Dim ID As Long = CLng(ORIDGUID)
                             If Not ID = 0 Then
                                 Result = m_Portal.Cache.GetTranslationTree(VisibleColumn.Translation).Translate(ID)

@@ -60,7 +60,7 @@ Partial Public Class TreeGrid
             Dim Value As String = Values(I)
 
             Select Case m_Table.Columns.Column(FieldIndex).DataType
-                Case BW2Global.DataTypeEnum.Item_Object
+                Case BW2Global.DataTypeEnum.tString
                     Dim GUID As String = Value
                     Dim MemberID As Int64 = m_Portal.ConfigurationInfo.GetIDFromGUID(GUID)
 
@@ -69,8 +69,8 @@ Partial Public Class TreeGrid
 
                         IDs.Add(Tree.Translate(MemberID))
                     End If
-                Case BW2Global.DataTypeEnum.Item_Integer,
-                     BW2Global.DataTypeEnum.Item_Long
+                Case BW2Global.DataTypeEnum.tInteger,
+                     BW2Global.DataTypeEnum.tLong
                     Dim MemberID As Int64 = CLng(Value)
 
                     If MemberID <> 0 Then
@@ -330,7 +330,7 @@ Partial Public Class TreeGrid
     ''' Returns Nothing rather than an empty array when no format applies. The base header's link
     ''' format is added after the rule styles.
     ''' </summary>
-    Private Function GetAdditionalFormats(RowNode As Node,
+    Private Function GetAdditionalFormats(RowNode As TGNodes.Node,
                                           ColumnHeader As TGHeaders.TGHeader,
                                           Rules As ArrayList,
                                           Optional BaseColumnHeader As TGHeaders.TGHeader = Nothing) As DataRowFormat()
@@ -426,7 +426,7 @@ Partial Public Class TreeGrid
         Select Case m_DrawingStyle
             Case DrawingStyleTypes.Outlook,
                     DrawingStyleTypes.OutlookAndHierarchy,
-                    DrawingStyleTypes.OutlookAndConnected
+                    DrawingStyleTypes.OutlookAndHierarchy
                 Return True
             Case Else
                 Return False

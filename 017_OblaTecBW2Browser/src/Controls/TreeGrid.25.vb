@@ -134,11 +134,11 @@ Namespace Controls
             If m_Style = StyleTypes.Hierarchical Then
                 'Colonne de connaissance des codes BWT
                 If Not m_Table.Columns(m_HierarchicalBW2CodeColumn) Then
-                    m_Table.Columns.Add(m_HierarchicalBW2CodeColumn, BW2Global.DataTypeEnum.Text)
+                    m_Table.Columns.Add(m_HierarchicalBW2CodeColumn, BW2Global.DataTypeEnum.tString)
                 End If
                 'Colonne si l'élément a des enfants
                 If Not (m_HierarchicalParentColumn = "") AndAlso Not (m_Table.Columns(m_HierarchicalBW2HasChildrenColumn)) Then
-                    m_Table.Columns.Add(m_HierarchicalBW2HasChildrenColumn, BW2Global.DataTypeEnum.YesNo)
+                    m_Table.Columns.Add(m_HierarchicalBW2HasChildrenColumn, BW2Global.DataTypeEnum.tBoolean)
                 End If
             End If
 
@@ -150,7 +150,7 @@ Namespace Controls
 
             If m_ShowItemLocked Then
                 If Not m_Table.Columns(m_ItemLockedColumnName) Then
-                    m_Table.Columns.Add(m_ItemLockedColumnName, DataTypeEnum.YesNo)
+                    m_Table.Columns.Add(m_ItemLockedColumnName, DataTypeEnum.tBoolean)
                 End If
                 ' The locked column must exist before its values are written.
                 SetItemLockedValuesIntoTable()

@@ -331,7 +331,7 @@ Namespace Controls
         'get the columns used by the rules (more complex than just "getdata")
         If m_Rules IsNot Nothing Then
           For Index As Integer = 0 To m_Rules.Count - 1
-            Dim TGH = m_Rules(Index)(True)
+            Dim TGH = m_Rules(Index).Header(True)
             If TGH IsNot Nothing Then
               AddColumnName(TGH.FieldName, Columns, AddedColumns)
             End If

@@ -504,11 +504,11 @@ Partial Public Class TreeGrid
             If Not Header.m_TranslatedName = "" AndAlso Not HTNames.Contains(Header.m_TranslatedName) Then
                 TranslatedName = Header.m_TranslatedName
                 If Not m_Table.Columns.Exists(TranslatedName) Then
-                    m_Table.Columns.Add(TranslatedName, DataTypeEnum.String)
+                    m_Table.Columns.Add(TranslatedName, DataTypeEnum.tString)
                 End If
             Else
                 TranslatedName = GetNewTranslatedName(Header.FieldName)
-                m_Table.Columns.Add(TranslatedName, DataTypeEnum.String)
+                m_Table.Columns.Add(TranslatedName, DataTypeEnum.tString)
             End If
             Header.m_TranslatedName = TranslatedName
         End If
@@ -604,7 +604,7 @@ Partial Public Class TreeGrid
             For r As Integer = 0 To m_Table.RowCount - 1
                 firstChar = ""
                 ' Boolean cells become "1" or "0" so they can form image and translation keys.
-                If m_Table.Columns.Column(LastTranslatedIndex).DataType = DataTypeEnum.Boolean Then
+                If m_Table.Columns.Column(LastTranslatedIndex).DataType = DataTypeEnum.tBoolean Then
                     If CBool(m_Table.GetValue(r, LastTranslatedIndex)) Then
                         firstChar = "1"
                     Else

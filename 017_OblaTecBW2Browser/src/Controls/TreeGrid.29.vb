@@ -177,7 +177,7 @@ Namespace Controls
                     ' the formatted text alone.
                     If hea.m_TranslationPrefix <> "" OrElse hea.Translation = "" Then
                         'Find the index of the field
-                        If (hea.m_SortAsDatatype <> DataTypeEnum.eNotDefined) Then
+                        If (hea.m_SortAsDatatype <> SortAsDataTypes.asNormal) Then
                             If (m_Table.Columns.Column(hea.FieldName) Is Nothing) Then
                                 GrpOriginFields(b) = -1
                             Else
@@ -253,7 +253,7 @@ Namespace Controls
                     End If
                     For idx As Integer = 0 To MeasureIDX
                         Select Case m_Table.Columns.Column(MeasureFields(idx)).DataType
-                            Case DataTypeEnum.eDate
+                            Case DataTypeEnum.tDate
                                 Dim CellValue As Date
                                 Dim GroupCelldate As Date
                                 CellValue = CDate(m_Table.GetValue(RowCount, MeasureFields(idx)))
@@ -275,8 +275,8 @@ Namespace Controls
                                 End If
                                 'for date there is no average- set the values to 0
                                 GroupMeasures(FinalIDX, idx) += 0.0
-                            Case DataTypeEnum.eNotDefined, DataTypeEnum.eNumber, DataTypeEnum.eCurrency, _
-                                DataTypeEnum.eInteger, DataTypeEnum.eDecimal
+                            Case DataTypeEnum.tLong, DataTypeEnum.tDecimal, DataTypeEnum.tDecimal, _
+                                DataTypeEnum.tInteger, DataTypeEnum.tDecimal
                                 Dim CellValue As Double
                                 CellValue = CDbl(m_Table.GetValue(RowCount, MeasureFields(idx)))
                                 GroupTotals(FinalIDX, idx) = Math.Max(CDbl(GroupTotals(FinalIDX, idx)), CellValue)
@@ -380,7 +380,7 @@ Namespace Controls
                 If (fieldIdx <> -1) Then
                     ' Yes/no values are stored as "1" or "0" so the node content does not depend
                     ' on how the Boolean converts to text.
-                    If (m_Table.Columns.Column(fieldIdx).DataType = DataTypeEnum.eYesNo) Then
+                    If (m_Table.Columns.Column(fieldIdx).DataType = DataTypeEnum.tBoolean) Then
                         If CBool(m_Table.GetValue(Index, fieldIdx)) Then
                             GroupContent = "1"
                         Else
@@ -409,7 +409,7 @@ Namespace Controls
                 Else
                     sKey &= ","
                 End If
-                If (Not Nodes(sKey)) Then
+                If (Not Nodes.KeyExists(sKey)) Then
                     Nodes.Add(sParentKey, sKey, -1, GroupValue, GroupContent)
                 End If
                 sParentKey = sKey
@@ -427,10 +427,10 @@ Namespace Controls
         Private Function IsMaxMinMeasure(ByVal h As TGHeaders.TGHeader) As Boolean
             Dim isMaxMin As Boolean
             Select Case h.m_DataType
-                Case DataTypeEnum.eNotDefined, DataTypeEnum.eNumber, DataTypeEnum.eCurrency, _
-                 DataTypeEnum.eInteger, DataTypeEnum.eDecimal
+                Case DataTypeEnum.tLong, DataTypeEnum.tDecimal, DataTypeEnum.tDecimal, _
+                 DataTypeEnum.tInteger, DataTypeEnum.tDecimal
                     isMaxMin = True
-                Case DataTypeEnum.eDate
+                Case DataTypeEnum.tDate
                     isMaxMin = True
             End Select
             Return isMaxMin
@@ -438,10 +438,10 @@ Namespace Controls
         Private Function IsCountMeasure(ByVal h As TGHeaders.TGHeader) As Boolean
             Dim isCount As Boolean
             Select Case h.m_DataType
-                Case DataTypeEnum.eText, DataTypeEnum.eYesNo, DataTypeEnum.eDate, _
-                     DataTypeEnum.eBinary
+                Case DataTypeEnum.tString, DataTypeEnum.tBoolean, DataTypeEnum.tDate, _
+                     DataTypeEnum.tByteArray
                     isCount = True
-                Case DataTypeEnum.eGuid, DataTypeEnum.eObject
+                Case DataTypeEnum.tUniqueID, DataTypeEnum.tByteArray
                     isCount = True
                 Case Else
                     ' Numeric fields ending in _id or _boid are treated as count measures, so key

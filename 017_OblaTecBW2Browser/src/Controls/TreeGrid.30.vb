@@ -164,7 +164,7 @@ Namespace Controls
             ' The result is True only when the sort type was downgraded. Normal and string types
             ' are never checked, and a number type with no translated name is accepted without a
             ' check.
-            If Header.m_SortAsDatatype = abSortAsDataTypeEnum.abNormal OrElse Header.m_SortAsDatatype = SortAsDataTypes.asString Then
+            If Header.m_SortAsDatatype = SortAsDataTypes.asNormal OrElse Header.m_SortAsDatatype = SortAsDataTypes.asString Then
                 Return False
             End If
             If Header.m_TranslatedName = "" AndAlso Header.m_SortAsDatatype = SortAsDataTypes.asNumber Then Return False
@@ -229,16 +229,16 @@ Namespace Controls
                     CheckSortAs(h)
                     Select Case h.m_SortAsDatatype
                         Case SortAsDataTypes.asString
-                            Nodes(nIdx).m_LevelDataTypes(Idx) = BW2Global.DataTypeEnum.Str
+                            Nodes(nIdx).m_LevelDataTypes(Idx) = BW2Global.DataTypeEnum.tString
                         Case SortAsDataTypes.asNumber
-                            Nodes(nIdx).m_LevelDataTypes(Idx) = BW2Global.DataTypeEnum.Number
+                            Nodes(nIdx).m_LevelDataTypes(Idx) = BW2Global.DataTypeEnum.tDecimal
                         Case SortAsDataTypes.asDate
-                            Nodes(nIdx).m_LevelDataTypes(Idx) = BW2Global.DataTypeEnum.DateTime
+                            Nodes(nIdx).m_LevelDataTypes(Idx) = BW2Global.DataTypeEnum.tDate
                         Case Else
                             If h.Translation = "" Then
                                 ' Currency levels are compared as numbers.
-                                If h.m_DataType = BW2Global.DataTypeEnum.Currency Then
-                                    Nodes(nIdx).m_LevelDataTypes(Idx) = BW2Global.DataTypeEnum.Number
+                                If h.m_DataType = BW2Global.DataTypeEnum.tDecimal Then
+                                    Nodes(nIdx).m_LevelDataTypes(Idx) = BW2Global.DataTypeEnum.tDecimal
                                 Else
                                     Nodes(nIdx).m_LevelDataTypes(Idx) = h.m_DataType
                                 End If
@@ -327,7 +327,7 @@ Namespace Controls
                             ' than m_FieldIndex; if the name is missing, the header only adds to
                             ' nOffset.
                             If (.m_TranslationPrefix <> "") OrElse (.Translation = "") Then
-                                If Not .m_SortAsDatatype = abSortAsDataTypeEnum.abNormal Then
+                                If Not .m_SortAsDatatype = SortAsDataTypes.asNormal Then
                                     If m_Table.Columns(.FieldName) Then
                                         If Not IsOrderby Then
                                             .m_SortIndex -= nOffset

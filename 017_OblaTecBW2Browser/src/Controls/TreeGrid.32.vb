@@ -249,7 +249,7 @@ Partial Public Class TreeGrid
         ' or by increasing by one the node of the current one
         Dim orderType As LevelOrder.OrderStyle = LevelOrder.OrderStyle.ResetOrder
         Select Case m_Table.Columns.Column(orderColumn).DataType
-          Case DataTypeEnum.cTypeDate, DataTypeEnum.cTypeDateTime
+          Case DataTypeEnum.tDate, DataTypeEnum.tDate
             orderType = LevelOrder.OrderStyle.CalculateOrder
         End Select
 
@@ -759,7 +759,7 @@ Partial Public Class TreeGrid
 
     'Send EPM server event
     Dim childBOID As Long = GetBOID(CLng(Current.Key))
-    m_Portal.PostServerEvent(NodeOrderUpdate, ServerEventEnum.BusinessObjectModified, CLng(Current.Key), childBOID, m_Portal.User.ID, Long.MaxValue, "", "")
+    m_Portal.PostServerEvent(NodeOrderUpdate, ServerEventEnum.UpdateEvent, CLng(Current.Key), childBOID, m_Portal.User.ID, Long.MaxValue, "", "")
 
     Dim objInfo As BusinessObjectInfo
     Try
@@ -874,7 +874,7 @@ Partial Public Class TreeGrid
 
     'Send EPM server event
     Dim childBOID As Long = GetBOID(CLng(Current.Key))
-    m_Portal.PostServerEvent(NodeOrderUpdate, ServerEventEnum.BusinessObjectModified, CLng(Current.Key), childBOID, m_Portal.User.ID, Long.MaxValue, "", "")
+    m_Portal.PostServerEvent(NodeOrderUpdate, ServerEventEnum.UpdateEvent, CLng(Current.Key), childBOID, m_Portal.User.ID, Long.MaxValue, "", "")
 
     Dim objInfo As BusinessObjectInfo
     Try

@@ -214,9 +214,9 @@ Namespace Controls
                 ' Double and currency columns take a computed value between neighbours. Any other
                 ' type leaves the order untouched.
                 Select Case m_Table.Columns.Column(OrderColumn).DataType
-                    Case DataTypeEnum.Integer, DataTypeEnum.Long, DataTypeEnum.Duration
+                    Case DataTypeEnum.tInteger, DataTypeEnum.tLong, DataTypeEnum.tShort
                         OrderStyle = TableUtilities.LevelOrder.OrderStyle.ResetOrder
-                    Case DataTypeEnum.Double, DataTypeEnum.Currency
+                    Case DataTypeEnum.tDouble, DataTypeEnum.tDecimal
                         OrderStyle = TableUtilities.LevelOrder.OrderStyle.CalculateOrder
                     Case Else
                         Return
@@ -553,9 +553,9 @@ Namespace Controls
                     If Column.ToCalculate AndAlso Not Column.m_CalculateEmpty Then
                         ' Only numeric and date columns are aggregated. Other types are skipped.
                         Select Case m_Table.Columns.Column(Column.FieldName).DataType
-                            Case DataTypeEnum.Integer, DataTypeEnum.Long, DataTypeEnum.Duration, DataTypeEnum.Double, DataTypeEnum.Currency
+                            Case DataTypeEnum.tInteger, DataTypeEnum.tLong, DataTypeEnum.tShort, DataTypeEnum.tDouble, DataTypeEnum.tDecimal
                                 SetLocalNumericValues(Column, FromNode)
-                            Case DataTypeEnum.Date
+                            Case DataTypeEnum.tDate
                                 SetLocalDateValues(Column, FromNode)
                         End Select
                     End If

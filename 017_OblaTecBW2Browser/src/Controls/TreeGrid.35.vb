@@ -6,7 +6,7 @@ Imports OblaTec.bw2global
 Namespace Controls
 Partial Public Class TreeGrid
     Inherits OblaTec.BW2Browser.Forms.Control
-    Implements Forms.IScrollable, OblaTec.BW2Browser.Controls.Grid.Filters.IFilterable, OblaTec.BW2Browser.Infos.IUpdatableGridInfo
+    Implements Forms.IScrollable, IFilterable, OblaTec.BW2Browser.Infos.IUpdatableGridInfo
 
 #Region " State Properties  "
 
@@ -31,7 +31,7 @@ Partial Public Class TreeGrid
                 Dim sKey As String
                 While enu.MoveNext()
                     sKey = CStr(enu.Current)
-                    If Me.m_ColNodes.Contains(sKey) Then
+                    If Me.m_ColNodes.KeyExists(sKey) Then
                         Dim iNodeIndex As Integer = Me.m_ColNodes.GetIndexFromKey(sKey)
                         Dim pixels As Integer = CInt(Me.m_ColNodesWidths.Item(enu.Current))
                         If pixels <> Me.m_ColNodes.Item(iNodeIndex).Size Then
@@ -86,8 +86,8 @@ Partial Public Class TreeGrid
             If LastRefreshDate.Ticks <> 0 Then
                 Dim LastRefreshUser As Long = CLng(Me.m_CubeBI.Properties("Cube_LastRefresh_User_ID").Value)
                 Tooltip = Tooltip & ControlChars.NewLine & Format(LastRefreshDate, "General Date") _
-                                & ControlChars.NewLine & Me.m_Portal.BusinessItemTextService.GetText(LastRefreshUser, Infos.ItemCacheFormat.Medium)
-                Caption = Format(LastRefreshDate, "Short Date") & ", " & Me.m_Portal.BusinessItemTextService.GetText(LastRefreshUser, Infos.ItemCacheFormat.Short)
+                                & ControlChars.NewLine & Me.m_Portal.BusinessItemTextService.GetText(LastRefreshUser, ItemCacheFormat.Medium)
+                Caption = Format(LastRefreshDate, "Short Date") & ", " & Me.m_Portal.BusinessItemTextService.GetText(LastRefreshUser, ItemCacheFormat.Short)
             End If
         End If
     End Sub
@@ -354,8 +354,18 @@ Partial Public Class TreeGrid
         Next
     End Sub
 
-    Friend Function GetCubeFilterRows(ByVal Rows() As String, ByVal Columns() As String) As String()
+    Friend Function GetCubeFilterRows(ByVal Rows() As String, Optional ByVal Columns() As String = Nothing) As String()
+        ' The names of Rows and Columns, each once (compared ignoring case); Nothing when both
+        ' are empty.
         Dim pRowNames As Collections.Hashtable = New Collections.Hashtable
+        For Each names As String() In New String()() {Rows, Columns}
+            If names Is Nothing Then Continue For
+            For Each name As String In names
+                If String.IsNullOrEmpty(name) Then Continue For
+                Dim key As String = name.ToLowerInvariant()
+                If Not pRowNames.ContainsKey(key) Then pRowNames(key) = name
+            Next
+        Next
         If pRowNames.Count > 0 Then
             Dim CubeFilterRows(pRowNames.Count - 1) As String
             Dim position As Integer = 0

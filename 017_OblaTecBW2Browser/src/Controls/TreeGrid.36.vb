@@ -16,8 +16,8 @@ Partial Public Class TreeGrid
         Dim Browse As String = m_SelectedHeader.Header.m_ColumnsFilter.BrowseGUID
         Dim Table As Table = New Table
         If Browse = "" Then
-            Table.Columns.Add("Key", BW2Global.DataTypeEnum.N_A)
-            Table.Columns.Add("Caption", BW2Global.DataTypeEnum.Unicode)
+            Table.Columns.Add("Key", BW2Global.DataTypeEnum.tString)
+            Table.Columns.Add("Caption", BW2Global.DataTypeEnum.tString)
         End If
 
         Dim Selection As ArrayList = New ArrayList
@@ -133,7 +133,7 @@ Partial Public Class TreeGrid
                 ' The refresh notice is shown only when the last refresh was made by a different
                 ' user.
                 If CLng(m_CubeBI.Properties.Item("Cube_LastRefresh_User_ID").Value) <> m_Portal.User.ID Then
-                    Container.BusinessItem.ShowInformation(Of OblaTec.BW2Browser.Infos.IInteractive)("CubeRefreshed", "Prime", False, Nothing)
+                    Container.BusinessItem.ShowInformation(Of OblaTec.BW2Browser.IInteractive)("CubeRefreshed", "Prime", False, Nothing)
                 End If
             Catch ex As System.Exception
                 m_Portal.Trace.Log(ex, Me)
@@ -351,14 +351,14 @@ Partial Public Class TreeGrid
                 ' Only columns whose picture behaviour is Column are measured from data. Big-icon
                 ' Outlook style uses the picture size instead, and any other column keeps
                 ' DefaultWidth.
-                If Header.m_PictureBehaviour = TGHeaders.TGHeader.Picture_Behaviour.Column Then
+                If Header.m_PictureBehaviour = PictureBehaviour.none Then
                     Dim Count As Integer = 0
                     For Y As Integer = 0 To m_RowNodes.Count - 1
                         Dim Node As OblaTec.BW2Browser.Controls.Grid.TGNodes.Node = m_RowNodes.Item(Y)
                         Dim AllowOutlookStyleIndention As Boolean = True
                         Dim IsRootOutlookTopic As Boolean = False
                         Select Case m_DrawingStyle
-                            Case TreeGrid.DrawingStyleTypes.OutlookBigIcons, TreeGrid.DrawingStyleTypes.OutlookSmallIcons
+                            Case TreeGrid.DrawingStyleTypes.OutlookBigIcons, TreeGrid.DrawingStyleTypes.Outlook
                                 AllowOutlookStyleIndention = False
                                 If Node.Level = 1 Then
                                     IsRootOutlookTopic = True

@@ -102,7 +102,7 @@ Partial Public Class TreeGrid
                 If ControlPressed Then
                     Select Case m_KeyPressed
                         ' Other m_KeyPressed values leave the selection as it is.
-                        Case KeyPressed.None, KeyPressed.Space, KeyPressed.Enter ' Toggle or Set Selection
+                        Case KeyPressed.None, KeyPressed.Space, KeyPressed.Other ' Toggle or Set Selection
                             ' A right-click only sets the row, so opening a context menu never
                             ' deselects the clicked row.
                             If RightClick Then
@@ -115,7 +115,7 @@ Partial Public Class TreeGrid
                     m_Table.Rows.Selected(m_Table.CurrentRowIndex) = True
                 End If
             End If
-            If m_TB_Standard.Exists("SeriesMutation") Then m_TB_Standard.ButtonTools("SeriesMutation").Enabled = IsMenuItemEnabled("SeriesMutation")
+            If m_TB_Standard.Exists("SeriesMutation") Then m_TB_Standard.Item("SeriesMutation").Enabled = IsMenuItemEnabled("SeriesMutation")
         End If
     End Sub
     ''' <summary>
@@ -389,17 +389,17 @@ Partial Public Class TreeGrid
     ''' asking IsMenuItemEnabled.
     ''' </summary>
     Private Sub RefreshSelectionMenuItemEnabled()
-        If m_TB_Standard.Exists("NewItem") Then m_TB_Standard.ButtonTools("NewItem").Enabled = IsMenuItemEnabled("NewItem")
+        If m_TB_Standard.Exists("NewItem") Then m_TB_Standard.Item("NewItem").Enabled = IsMenuItemEnabled("NewItem")
         If m_Table.CurrentRowIndex >= 0 Then
-            If m_TB_Standard.Exists("OpenItem") Then m_TB_Standard.ButtonTools("OpenItem").Enabled = IsMenuItemEnabled("OpenItem")
-            If m_TB_Standard.Exists("DeleteItem") Then m_TB_Standard.ButtonTools("DeleteItem").Enabled = IsMenuItemEnabled("DeleteItem")
-            If m_TB_Standard.Exists("Remove") Then m_TB_Standard.ButtonTools("Remove").Enabled = IsMenuItemEnabled("Remove")
-            If m_TB_Standard.Exists("SeriesMutation") Then m_TB_Standard.ButtonTools("SeriesMutation").Enabled = IsMenuItemEnabled("SeriesMutation")
+            If m_TB_Standard.Exists("OpenItem") Then m_TB_Standard.Item("OpenItem").Enabled = IsMenuItemEnabled("OpenItem")
+            If m_TB_Standard.Exists("DeleteItem") Then m_TB_Standard.Item("DeleteItem").Enabled = IsMenuItemEnabled("DeleteItem")
+            If m_TB_Standard.Exists("Remove") Then m_TB_Standard.Item("Remove").Enabled = IsMenuItemEnabled("Remove")
+            If m_TB_Standard.Exists("SeriesMutation") Then m_TB_Standard.Item("SeriesMutation").Enabled = IsMenuItemEnabled("SeriesMutation")
         Else
-            If m_TB_Standard.Exists("OpenItem") Then m_TB_Standard.ButtonTools("OpenItem").Enabled = False
-            If m_TB_Standard.Exists("DeleteItem") Then m_TB_Standard.ButtonTools("DeleteItem").Enabled = False
-            If m_TB_Standard.Exists("Remove") Then m_TB_Standard.ButtonTools("Remove").Enabled = False
-            If m_TB_Standard.Exists("SeriesMutation") Then m_TB_Standard.ButtonTools("SeriesMutation").Enabled = False
+            If m_TB_Standard.Exists("OpenItem") Then m_TB_Standard.Item("OpenItem").Enabled = False
+            If m_TB_Standard.Exists("DeleteItem") Then m_TB_Standard.Item("DeleteItem").Enabled = False
+            If m_TB_Standard.Exists("Remove") Then m_TB_Standard.Item("Remove").Enabled = False
+            If m_TB_Standard.Exists("SeriesMutation") Then m_TB_Standard.Item("SeriesMutation").Enabled = False
         End If
         SetIndentOutdentEnabled()
         UpdateRecordCount()

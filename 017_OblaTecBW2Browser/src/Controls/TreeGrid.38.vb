@@ -105,7 +105,7 @@ Namespace Controls
 		End Sub
 		Private Function FindTranslationInHeaders(ByVal h As TGHeaders, ByVal Key As String) As Boolean
 			Dim i As Int32
-			Dim tgh As TGHeader
+			Dim tgh As TGHeaders.TGHeader
 			For i = 0 To h.Count - 1
 				tgh = h.Item(i)
 				' Stops at the first matching header, so at most one header per collection is
@@ -141,7 +141,7 @@ Namespace Controls
 			Me.m_LastCanReceiveFocus = False
 		End Sub
 		Private Sub OpenEditBItem()
-			Me.m_EditBItem = Me.Container.BusinessItem.OpenItem(Me.m_EditID, BusinessItem.OpenStyle.NoLogging, Nothing)
+			Me.m_EditBItem = Me.Container.BusinessItem.OpenItem(Me.m_EditID, BusinessItem.OpenStyle.Normal, boi:=Nothing)
 			Me.m_EditBItem.Silent = True
 		End Sub
 		Private Sub CloseEditBItem()

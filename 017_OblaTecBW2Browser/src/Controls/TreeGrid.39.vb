@@ -105,7 +105,7 @@ Partial Public Class TreeGrid
         End If
 
         Select Case m_EditingMethod
-            Case EditingMethod.Single
+            Case EditingMethod.OnDemand
                 Dim BOInfo As BusinessObjectInfo = Nothing
                 ' A row without a BOID falls back to the default business object info, but only
                 ' when no handler supplied the property.
@@ -265,7 +265,7 @@ Partial Public Class TreeGrid
         m_EditControl.RepaintLeftOver = False
         ' Picture cells with a non-default behaviour get no top offset and the focus background
         ' colour.
-        If m_CellHeader.m_DataType = BW2Global.DataTypeEnum.Picture AndAlso m_CellHeader.m_PictureBehaviour <> PictureBehaviour.Default Then
+        If m_CellHeader.m_DataType = BW2Global.DataTypeEnum.tByteArray AndAlso m_CellHeader.m_PictureBehaviour <> PictureBehaviour.none Then
             m_EditControl.m_BaseUpperOffset = 0
             m_EditControl.BackgroundColor = m_App.CurrentStyle.Colors.GetColor("Focus")
         Else
@@ -497,11 +497,11 @@ TermineStopEdit:
         Dim Pic As Bitmap
         Dim Left As Integer
         Dim Top As Integer
-        If (m_CellHeader.m_DataType <> BW2Global.DataTypeEnum.Picture) AndAlso (m_CellHeader.m_PictureBehaviour <> PictureBehaviour.TrueFalse) AndAlso (m_CellHeader.m_PictureBehaviour <> PictureBehaviour.Translate) Then
+        If (m_CellHeader.m_DataType <> BW2Global.DataTypeEnum.tByteArray) AndAlso (m_CellHeader.m_PictureBehaviour <> PictureBehaviour.TrueFalse) AndAlso (m_CellHeader.m_PictureBehaviour <> PictureBehaviour.Translate) Then
             Return ValueInDB
         End If
 
-        If m_Table.Columns.Item(m_BOIDColumn) Then
+        If m_Table.Columns(m_BOIDColumn) Then
             Dim RowIndex As Integer
             Dim BOID As Long
 
@@ -538,7 +538,7 @@ TermineStopEdit:
         ' The bounds are exclusive, so a click on the picture's outer edge pixels does not count.
         If (X > Left) AndAlso (X < (Left + Pic.Width)) AndAlso (Y > Top) AndAlso (Y < (Top + Pic.Height)) Then
             ValueInDB = m_Table.GetValue(m_CellRow.m_Node.DataLink, m_CellHeader.m_FieldIndex)
-            If m_CellHeader.m_DataType = BW2Global.DataTypeEnum.Picture Then
+            If m_CellHeader.m_DataType = BW2Global.DataTypeEnum.tByteArray Then
                 m_Table.SetValue(m_CellRow.m_Node.DataLink, m_CellHeader.m_FieldIndex, Not CBool(ValueInDB))
             Else
                 If ValueInDB IsNot Nothing Then
@@ -582,11 +582,11 @@ TermineStopEdit:
         Dim Pic As Bitmap
         Dim Left As Integer
         Dim Top As Integer
-        If (m_CellHeader.m_DataType <> BW2Global.DataTypeEnum.Picture) AndAlso (m_CellHeader.m_PictureBehaviour <> PictureBehaviour.TrueFalse) AndAlso (m_CellHeader.m_PictureBehaviour <> PictureBehaviour.Translate) Then
+        If (m_CellHeader.m_DataType <> BW2Global.DataTypeEnum.tByteArray) AndAlso (m_CellHeader.m_PictureBehaviour <> PictureBehaviour.TrueFalse) AndAlso (m_CellHeader.m_PictureBehaviour <> PictureBehaviour.Translate) Then
             Return ValueInDB
         End If
 
-        If m_Table.Columns.Item(m_BOIDColumn) Then
+        If m_Table.Columns(m_BOIDColumn) Then
             Dim RowIndex As Integer
             Dim BOID As Long
 
@@ -620,7 +620,7 @@ TermineStopEdit:
 
         If (X > Left) AndAlso (X < (Left + Pic.Width)) AndAlso (Y > Top) AndAlso (Y < (Top + Pic.Height)) Then
             ValueInDB = m_Table.GetValue(m_CellRow.m_Node.DataLink, m_CellHeader.m_FieldIndex)
-            If m_CellHeader.m_DataType = BW2Global.DataTypeEnum.Picture Then
+            If m_CellHeader.m_DataType = BW2Global.DataTypeEnum.tByteArray Then
                 Return Not CBool(ValueInDB)
             Else
 
@@ -736,7 +736,7 @@ TermineStopEdit:
     Private Sub InitCollapseExand()
         Dim DefaultExpanded As Boolean
         ' OLAP style always starts expanded; columns only have their own tree in OLAP style.
-        DefaultExpanded = (m_Style = StyleTypes.OLAP) OrElse ((m_BehaviourStyle = BehaviourStyleTypes.Extended) AndAlso (m_CollapseStyle = CollapseStyleTypes.AllExpanded))
+        DefaultExpanded = (m_Style = StyleTypes.OLAP) OrElse ((m_BehaviourStyle = BehaviourStyleTypes.SingleExpanded) AndAlso (m_CollapseStyle = CollapseStyleTypes.AllExpanded))
 
         m_RowNodes.m_DefaultExpanded = DefaultExpanded
         If m_Style = StyleTypes.OLAP Then
@@ -798,12 +798,12 @@ TermineStopEdit:
                     tmpDictionaryEntry = CType(EnumUserExpandeds.Current, DictionaryEntry)
                     ' The saved key is held in the entry's value, not in its key.
                     tmpKey = CStr(tmpDictionaryEntry.Value)
-                    If m_RowNodes(tmpKey) Then
+                    If m_RowNodes.KeyExists(tmpKey) Then
                         m_RowNodes.SetExpanded(tmpKey, True)
                         m_RowsCollapsedCount -= 1
                     End If
                     If m_Style = StyleTypes.OLAP Then
-                        If m_ColNodes(tmpKey) Then
+                        If m_ColNodes.KeyExists(tmpKey) Then
                             m_ColNodes.SetExpanded(tmpKey, True)
                             m_ColsCollapsedCount -= 1
                         End If

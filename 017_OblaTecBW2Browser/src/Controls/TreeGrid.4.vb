@@ -129,8 +129,8 @@ Namespace Controls
             m_ScrollV.Rect = m_ScrollVRect
             m_ScrollH.Rect = m_ScrollHRect
 
-            For Each fc As Filters.FilterControl In m_FilterControls
-                fc.Width = Size.Width
+            For Each fc As Grid.Filters.FilterControl In m_FilterControls
+                fc.Width(Size.Width) = Size.Width
                 fc.Control.Position = New Point(fc.Control.Position.X + m_FiltersLeftBorder, fc.m_Top + m_FiltersUpperBorder)
             Next
 
@@ -244,7 +244,7 @@ Namespace Controls
                     ElseIf PrevEmpty Then
                         ' A column whose right neighbour is left empty may draw over it, but only
                         ' if it is numeric or translated.
-                        If .m_DataType = DataTypeEnum.adNumber OrElse .Translation <> "" Then
+                        If .m_DataType = DataTypeEnum.tDecimal OrElse .Translation <> "" Then
                             .m_CellType = TGHeader.CellType.OverCells
                         Else
                             .m_CellType = TGHeader.CellType.Normal
@@ -420,7 +420,7 @@ Namespace Controls
 
         Private Sub ArrangeFilterControls()
             If m_FilterControls.Count > 0 Then
-                For Each fc As Filters.FilterControl In m_FilterControls
+                For Each fc As Grid.Filters.FilterControl In m_FilterControls
                     fc.ResizeSize(Me.Size.Width)
                     fc.ResizePosition(Me.Size.Width, m_FiltersLeftBorder)
                 Next
@@ -861,7 +861,8 @@ Namespace Controls
 
         Private Sub AdjustCellHeader()
             If m_CellHeader IsNot Nothing Then
-                For Each h As TGHeader In m_VisibleColumnsHeaders
+                For hIndex As Integer = 0 To m_VisibleColumnsHeaders.Count - 1
+                    Dim h As TGHeader = m_VisibleColumnsHeaders(hIndex)
                     ' The new header object with the same FieldName replaces the stale one.
                     If m_CellHeader IsNot Nothing AndAlso m_CellHeader.FieldName = h.FieldName Then
                         m_CellHeader = h

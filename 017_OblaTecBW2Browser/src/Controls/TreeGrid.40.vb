@@ -372,7 +372,7 @@ Partial Public Class TreeGrid
     Optional ByVal ForceNormalStyle As Boolean = False) As BusinessObjects.BusinessItem
         If BOInfo Is Nothing Then Return Nothing
         Dim hIPItemInfo As AddHierarchicalItemInfo = Nothing
-        Dim hParentIDs As ArrayList = Nothing
+        Dim hParentIDs As OblaTec.BW2Browser.Database.DBScript = Nothing
         If m_Style = StyleTypes.Hierarchical Then
             ' The hierarchy step runs only in Hierarchical style, without ForceNormalStyle and
             ' without a hierarchical parent column. If DoActionsOnHierarchy fails, no dialog is
@@ -406,7 +406,7 @@ Partial Public Class TreeGrid
     Public Function OpenItemReadOnly() As Boolean
         ' ProtectionLevels values are compared as integers, so this depends on the values rising
         ' with access.
-        Return (Me.ReadOnly OrElse ROByParent() OrElse CInt(Me.Protection) < CInt(Globals.ProtectionLevels.Write))
+        Return (Me.ReadOnly OrElse ROByParent() OrElse CInt(Me.Protection) < CInt(RoleProtector.ProtectionLevel.ReadWrite))
     End Function
 
     Public Function OpenItem(ByVal ID As Long, Optional ByVal BOID As Long = 0, Optional ByVal OpenStyle As BusinessObjects.BusinessItem.OpenStyle = BusinessObjects.BusinessItem.OpenStyle.Normal) As BusinessObjects.BusinessItem

@@ -10,7 +10,7 @@ Namespace Controls
 Partial Public Class TreeGrid
     Inherits OblaTec.BW2Browser.Forms.Control
     Implements OblaTec.BW2Browser.Forms.IScrollable
-    Implements OblaTec.BW2Browser.Controls.Grid.Filters.IFilterable
+    Implements IFilterable
     Implements OblaTec.BW2Browser.Infos.IUpdatableGridInfo
 
 
@@ -250,7 +250,7 @@ Partial Public Class TreeGrid
                     Dim tgh As TGHeader = Me.AddField(Name, True)
                     ' m_Table must already hold the new column for its index to be read, so
                     ' Columns.Add has to come first.
-                    tgh.m_FieldIndex = Me.m_Table.Columns(Name).Index
+                    tgh.m_FieldIndex = Me.m_Table.Columns.Column(Name).Index
                     If DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean Then tgh.m_PictureBehaviour = PictureBehaviour.TrueFalse
 
                     ' Scroll range and layout are recalculated because the grid gained a column.
@@ -284,7 +284,7 @@ Partial Public Class TreeGrid
                 Me.m_App.Hourglass()
                 'Suppression dans les colonnes de la grid
                 For i As Integer = 0 To sRet.GetUpperBound(0)
-                    Dim tgh As TGHeaders.TGHeader = Me.GetHeaderByName(CStr(sRet(i)))
+                    Dim tgh As Grid.TGHeaders.TGHeader = Me.GetHeaderByName(CStr(sRet(i)))
                     If (Not tgh Is Nothing) Then
                         If Not Me.RemoveField(tgh) Then
                             ' Blanking the name keeps its definition below, since
@@ -298,7 +298,7 @@ Partial Public Class TreeGrid
                 Dim RemovedDefinitions As New OblaTec.BW2Browser.Tools.Table
                 With Me.m_StreamPropertyDefinitionTable
                     For col As Integer = 0 To .Columns.Count - 1
-                        RemovedDefinitions.Columns.Add(.Columns(col).Name, .Columns(col).DataType)
+                        RemovedDefinitions.Columns.Add(.Columns.Column(col).Name, .Columns.Column(col).DataType)
                     Next
 
                     For row As Integer = 0 To .RowCount - 1
@@ -312,7 +312,7 @@ Partial Public Class TreeGrid
                         If sKeep Then
                             RemovedDefinitions.Rows.Add(1)
                             For col As Integer = 0 To .Columns.Count - 1
-                                RemovedDefinitions.SetValue(RemovedDefinitions.RowCount - 1, .Columns(col).Name, .GetValue(row, col))
+                                RemovedDefinitions.SetValue(RemovedDefinitions.RowCount - 1, .Columns.Column(col).Name, .GetValue(row, col))
                             Next
                         End If
                     Next
@@ -356,7 +356,7 @@ Partial Public Class TreeGrid
                 Me.Container.BusinessItem.Properties("ItemPropertyStream_Definitions").Value = ms.ToArray
                 Me.Container.BusinessItem.Save()
             Else
-                Dim bi As BusinessObjects.BusinessItem = Me.Container.BusinessItem.OpenItem(l, BusinessObjects.BusinessItem.OpenStyle.OpenForEdit, Nothing)
+                Dim bi As BusinessObjects.BusinessItem = Me.Container.BusinessItem.OpenItem(l, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
                 bi.Properties("ItemPropertyStream_Definitions").Value = ms.ToArray
                 bi.SaveAndClose()
             End If
@@ -368,7 +368,7 @@ Partial Public Class TreeGrid
         Dim layout() As Byte = Me.Container.BusinessItem.GetLayoutStream
         ' The layout is written to a separate item opened by the business object's ID, which is
         ' saved and closed on every call.
-        Dim bi As BusinessItem = Me.Container.BusinessItem.OpenItem(Me.Container.BusinessItem.BusinessObject.ID, Me.m_Portal.ConfigurationInfo.BusinessObjectInfos("6757bd16-bb73-4418-96b9-0371e087edee").ID, BusinessObjects.BusinessItem.OpenStyle.OpenForEdit)
+        Dim bi As BusinessItem = Me.Container.BusinessItem.OpenItem(Me.Container.BusinessItem.BusinessObject.ID, Me.m_Portal.ConfigurationInfo.BusinessObjectInfos("6757bd16-bb73-4418-96b9-0371e087edee").ID, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
         bi.Properties("Layout").Value = layout
         bi.SaveAndClose()
     End Sub
@@ -387,7 +387,7 @@ Partial Public Class TreeGrid
             Return True
         Else
             For Each filterControl As OblaTec.BW2Browser.Controls.Grid.Filters.FilterControl In Me.m_FilterControls
-                If filterControl.Type = OblaTec.BW2Browser.Controls.Grid.Filters.FilterType.DefinedByBusinessObject Then
+                If filterControl.Type = Grid.Filters.FilterControl.FilterType.Field Then
                     Return True
                 End If
             Next
@@ -399,7 +399,7 @@ Partial Public Class TreeGrid
         'Prevents from reloading grid when a table filter has been deleted.
         For Each filterControl As OblaTec.BW2Browser.Controls.Grid.Filters.FilterControl In Me.m_FilterControls
             ' Only filter controls set by the user can make this return False.
-            If filterControl.Type <> OblaTec.BW2Browser.Controls.Grid.Filters.FilterType.DefinedByBusinessObject Then
+            If filterControl.Type <> Grid.Filters.FilterControl.FilterType.Field Then
                 If filterControl.HasValue Then Return False
             End If
         Next

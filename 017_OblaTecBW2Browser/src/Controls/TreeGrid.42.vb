@@ -53,15 +53,15 @@ Namespace Controls
             m_Table.Filters.Clear()
 
             If m_FilterControls.Count > 0 Then
-                Dim curFilter As Filters.FilterControl
+                Dim curFilter As Grid.Filters.FilterControl
                 For Each FilterControl As Object In m_FilterControls
-                    curFilter = CType(FilterControl, Filters.FilterControl)
-                    If curFilter.Type = Filters.FilterControl.FilterType.Text Then
+                    curFilter = CType(FilterControl, Grid.Filters.FilterControl)
+                    If curFilter.Type = Grid.Filters.FilterControl.FilterType.Field Then
                         If m_Table.Columns(curFilter.Field) OrElse String.Equals(curFilter.Field, "all columns", StringComparison.InvariantCulture) Then
                             ' Normally the filter compares the entered text. For a Browse column
                             ' whose filter has a BrowseGUID, the property GUID is compared
                             ' instead.
-                            If String.Equals(curFilter.Field, "all columns", StringComparison.InvariantCultureIgnoreCase) = True OrElse m_Table.Columns.Column(curFilter.Field).DataType <> DataTypeEnum.Browse OrElse curFilter.BrowseGUID = "" Then
+                            If String.Equals(curFilter.Field, "all columns", StringComparison.InvariantCultureIgnoreCase) = True OrElse m_Table.Columns.Column(curFilter.Field).DataType <> DataTypeEnum.tLong OrElse curFilter.BrowseGUID = "" Then
                                 str = CType(curFilter.Prop.Value, String)
                                 If str <> "" AndAlso curFilter.BrowseGUID <> "" Then
                                     'This means that there is a Browse property in the list and that the user filtered on a value
@@ -149,15 +149,15 @@ Namespace Controls
                 If m_Table.m_T.FilterIndexes Is Nothing Then
                     m_Table.m_T.FilterIndexes = New Hashtable
                 End If
-                ' Only headers with PictureBehaviours.FieldXXX, and their postfix columns, are
+                ' Only headers with PictureBehaviour.none, and their postfix columns, are
                 ' registered. Measures and column-group headers are not.
                 For i = 0 To m_ColumnHeaders.Count - 1
                     With m_ColumnHeaders.Item(i)
-                        If m_Table.m_T.FilterIndexes.ContainsKey(.m_FieldIndex) = False AndAlso .m_PictureBehaviour = PictureBehaviours.FieldXXX Then
+                        If m_Table.m_T.FilterIndexes.ContainsKey(.m_FieldIndex) = False AndAlso .m_PictureBehaviour = PictureBehaviour.none Then
                             m_Table.m_T.FilterIndexes.Add(.m_FieldIndex, .m_FieldIndex)
                         End If
                         If .PostfixColumn IsNot Nothing Then
-                            If m_Table.m_T.FilterIndexes.ContainsKey(.PostfixColumn.m_FieldIndex) = False AndAlso .PostfixColumn.m_PictureBehaviour = PictureBehaviours.FieldXXX Then
+                            If m_Table.m_T.FilterIndexes.ContainsKey(.PostfixColumn.m_FieldIndex) = False AndAlso .PostfixColumn.m_PictureBehaviour = PictureBehaviour.none Then
                                 m_Table.m_T.FilterIndexes.Add(.PostfixColumn.m_FieldIndex, .PostfixColumn.m_FieldIndex)
                             End If
                         End If
@@ -165,11 +165,11 @@ Namespace Controls
                 Next
                 For i = 0 To m_RowGCHeaders.Count - 1
                     With m_RowGCHeaders.Item(i)
-                        If m_Table.m_T.FilterIndexes.ContainsKey(.m_FieldIndex) = False AndAlso .m_PictureBehaviour = PictureBehaviours.FieldXXX Then
+                        If m_Table.m_T.FilterIndexes.ContainsKey(.m_FieldIndex) = False AndAlso .m_PictureBehaviour = PictureBehaviour.none Then
                             m_Table.m_T.FilterIndexes.Add(.m_FieldIndex, .m_FieldIndex)
                         End If
                         If .PostfixColumn IsNot Nothing Then
-                            If m_Table.m_T.FilterIndexes.ContainsKey(.PostfixColumn.m_FieldIndex) = False AndAlso .PostfixColumn.m_PictureBehaviour = PictureBehaviours.FieldXXX Then
+                            If m_Table.m_T.FilterIndexes.ContainsKey(.PostfixColumn.m_FieldIndex) = False AndAlso .PostfixColumn.m_PictureBehaviour = PictureBehaviour.none Then
                                 m_Table.m_T.FilterIndexes.Add(.PostfixColumn.m_FieldIndex, .PostfixColumn.m_FieldIndex)
                             End If
                         End If
@@ -193,8 +193,8 @@ Namespace Controls
                 ' property does not belong to a non-text control. That value is passed as the
                 ' first argument of RefreshDataInner.
                 For Each FilterControl As Object In m_FilterControls
-                    Dim curFilter As Filters.FilterControl = CType(FilterControl, Filters.FilterControl)
-                    If curFilter.Type <> Filters.FilterControl.FilterType.Text Then
+                    Dim curFilter As Grid.Filters.FilterControl = CType(FilterControl, Grid.Filters.FilterControl)
+                    If curFilter.Type <> Grid.Filters.FilterControl.FilterType.Field Then
                         If curFilter.HasValue = True Then
                             bFilter = False
                             Exit For
@@ -234,7 +234,7 @@ Namespace Controls
         'summary
         '	generates a array of filtercontrols on this instance
         'return	array af filtercontrols
-        Public Overloads Function GetFilterControls() As BW2Browser.Forms.Control() Implements IFilterable.GetFilterControls
+        Public Overloads Function GetFilterControls() As BW2Browser.Forms.Control()
             ' Returns Nothing, not an empty array, when there are no filters. The order follows
             ' m_FilterControls.
             If m_FilterControls.Count > 0 Then
@@ -255,7 +255,7 @@ Namespace Controls
         Public Function ExistsFilterControl(ByVal Field As String) As Boolean
             ' The comparison ignores case. When nothing matches, the function returns the Boolean
             ' default, False.
-            For Each Filter As Filters.FilterControl In m_FilterControls
+            For Each Filter As Grid.Filters.FilterControl In m_FilterControls
                 If String.Equals(Filter.Field, Field, StringComparison.InvariantCultureIgnoreCase) Then
                     Return True
                 End If
@@ -263,14 +263,14 @@ Namespace Controls
         End Function
 
         Private Sub m_ListFilterControls_OnAddItem(ByRef Item As Tools.ListItem) Handles m_ListFilterControls.OnAddItem
-            Dim filter As Filters.FilterControl
+            Dim filter As Grid.Filters.FilterControl
             Dim ItemIndex As Integer = 0
             Dim Description, NewDescription As String
             Dim i As Integer
-            If m_ListFilterControls.ListBox.SelectedItem IsNot Nothing Then
+            If m_ListFilterControls.abf.SelectedItem IsNot Nothing Then
                 ' The new item goes after the selected one. With no selection the index stays 0;
                 ' if IndexOf finds nothing it returns -1, which also gives 0.
-                ItemIndex = Array.IndexOf(m_ListFilterControls.ListBox.m_Items, m_ListFilterControls.ListBox.SelectedItem) + 1
+                ItemIndex = Array.IndexOf(m_ListFilterControls.abf.m_Items, m_ListFilterControls.abf.SelectedItem) + 1
             End If
             ' Item is ByRef. When it is Nothing, a new ListItem is created here and handed back to
             ' the caller.
@@ -279,15 +279,15 @@ Namespace Controls
                 Description = filter.GetDescription
                 NewDescription = Description
                 ' Keeps captions unique: "Name", then "Name (1)", "Name (2)" and so on.
-                Do While m_ListFilterControls.ListBox.CaptionExists(NewDescription)
+                Do While m_ListFilterControls.abf.CaptionExists(NewDescription)
                     i = i + 1
                     NewDescription = Description & " (" & i & ")"
                 Loop
-                Item = New ListItem(filter, NewDescription, m_ListFilterControls.ListBox)
+                Item = New ListItem(filter, NewDescription, m_ListFilterControls.abf)
             Else
                 'If user drag and drops filtercontrols within the listcontrol
-                If TypeOf Item.Key Is Filters.FilterControl Then
-                    filter = CType(Item.Key, Filters.FilterControl)
+                If TypeOf Item.Key Is Grid.Filters.FilterControl Then
+                    filter = CType(Item.Key, Grid.Filters.FilterControl)
                     InsertFilterControl(ItemIndex, filter)
                 Else
                     ' Dropped items that are not filter controls are ignored, without resizing.
@@ -296,13 +296,13 @@ Namespace Controls
             End If
             Me.OnResize(Me.Position, Me.Size)
             Me.Refresh()
-            filter = CType(Item.Key, Filters.FilterControl)
+            filter = CType(Item.Key, Grid.Filters.FilterControl)
             ' If nothing is selected after the insert, the first item is selected and shown in the
             ' format tab.
-            If m_ListFilterControls.ListBox.SelectedItem Is Nothing Then
-                If m_ListFilterControls.ListBox.Count > 0 Then
-                    m_ListFilterControls.ListBox(0).Selected = True
-                    filter = CType(m_ListFilterControls.ListBox(0).Key, Filters.FilterControl)
+            If m_ListFilterControls.abf.SelectedItem Is Nothing Then
+                If m_ListFilterControls.abf.Count > 0 Then
+                    m_ListFilterControls.abf(0).Selected = True
+                    filter = CType(m_ListFilterControls.abf(0).Key, Grid.Filters.FilterControl)
                 End If
             End If
             SetFormatFilterControl(filter, m_EditItem, True)
@@ -314,20 +314,20 @@ Namespace Controls
             RemoveFilterControl()
             Me.OnResize(Me.Position, Me.Size)
             Me.Refresh()
-            Dim newItem As ListItem = m_ListFilterControls.ListBox.SelectedItem
+            Dim newItem As ListItem = m_ListFilterControls.abf.SelectedItem
             ' After a removal, the format tab shows the selected item, else the first one. With an
             ' empty list it is cleared with Nothing.
             If newItem Is Nothing Then 'No item selected
-                If m_ListFilterControls.ListBox.Count > 0 Then
-                    m_ListFilterControls.ListBox(0).Selected = True 'The first must be selected
-                    Dim curFC As Filters.FilterControl
-                    curFC = CType(m_ListFilterControls.ListBox(0).Key, Filters.FilterControl)
+                If m_ListFilterControls.abf.Count > 0 Then
+                    m_ListFilterControls.abf(0).Selected = True 'The first must be selected
+                    Dim curFC As Grid.Filters.FilterControl
+                    curFC = CType(m_ListFilterControls.abf(0).Key, Grid.Filters.FilterControl)
                     SetFormatFilterControl(curFC, m_EditItem, True)
                 Else
                     SetFormatFilterControl(Nothing, m_EditItem, True)
                 End If
             Else 'Some item is slected after remove
-                SetFormatFilterControl(CType(newItem.Key, Filters.FilterControl), m_EditItem, True)
+                SetFormatFilterControl(CType(newItem.Key, Grid.Filters.FilterControl), m_EditItem, True)
             End If
         End Sub
 
@@ -345,7 +345,7 @@ Namespace Controls
             ' ButtonHeight 20, distance 4 and upper border 5 move Y from 48 to 77. Only
             ' Control.Position changes; m_Top keeps its value.
             For FromIndex = FromIndex To m_FilterControls.Count - 1
-                Dim Filter As Filters.FilterControl = CType(m_FilterControls.Item(FromIndex), Filters.FilterControl)
+                Dim Filter As Grid.Filters.FilterControl = CType(m_FilterControls.Item(FromIndex), Grid.Filters.FilterControl)
                 If Filter.Control.Position.Equals(Position) = True Then
                     Dim Left As Integer = Filter.Control.Position.X + m_FiltersLeftBorder
                     Dim Top As Integer = (Filter.Control.Position.Y + (m_App.CurrentStyle.Metrics.ButtonHeight + m_FiltersDistanceVertical)) + m_FiltersUpperBorder
@@ -358,15 +358,15 @@ Namespace Controls
 
         'summary
         '	inserts and initializes a new filtercontrol with a empty (generated) filtercontrol object
-        Private Function InsertFilterControl(ByVal Index As Integer) As Filters.FilterControl
-            Dim Filter As New Filters.FilterControl(Me)
+        Private Function InsertFilterControl(ByVal Index As Integer) As Grid.Filters.FilterControl
+            Dim Filter As New Grid.Filters.FilterControl(Me)
             Dim Field As InputControl = CType(m_App.Controls.CreateInstance("InputControl", Me), InputControl)
             Filter.Control = Field
             Filter.CaptionKey = Filter.m_DefaultFilterCaptionKey
-            Filter.Datatype = Filters.FilterControl.FilterDatatypes.Text
+            Filter.Datatype = Grid.Filters.FilterControl.FilterDatatypes.Text
             If Filter.Prop Is Nothing Then Filter.SetProp()
             AddHandler Filter.PropertyChanged, AddressOf FilterControlPropertyChanged
-            Dim ApplicationMetrics As Types.UIMetrics = m_App.CurrentStyle.Metrics
+            Dim ApplicationMetrics As Forms.Metrics = m_App.CurrentStyle.Metrics
             ' Row offset inside the filter area, for example Index 2 with ButtonHeight 20 and
             ' distance 4 gives 48. Left holds m_FiltersUpperBorder and is added to the Y
             ' coordinate.
@@ -398,7 +398,7 @@ Namespace Controls
         'param	the index of the filtercontrol in the list
         'param	the specified filtercontrol object
         'return	the inserted filtercontrol object
-        Private Function InsertFilterControl(ByVal Index As Integer, ByVal Filter As Filters.FilterControl) As Filters.FilterControl
+        Private Function InsertFilterControl(ByVal Index As Integer, ByVal Filter As Grid.Filters.FilterControl) As Grid.Filters.FilterControl
             Dim Field As InputControl = Filter.Control
             If Filter.Control Is Nothing Then
                 Field = CType(m_App.Controls.CreateInstance("InputControl", Me), InputControl)
@@ -415,15 +415,15 @@ Namespace Controls
 
             ' Non-switch text filters keep the Text datatype. Other filters get a property here
             ' only if they have none.
-            If Filter.Datatype = Filters.FilterControl.FilterDatatypes.Text _
-     AndAlso Filter.Type <> Filters.FilterControl.FilterType.SwitchFalse _
-     AndAlso Filter.Type <> Filters.FilterControl.FilterType.SwitchTrue Then
-                Filter.Datatype = Filters.FilterControl.FilterDatatypes.Text
+            If Filter.Datatype = Grid.Filters.FilterControl.FilterDatatypes.Text _
+     AndAlso Filter.Type <> Grid.Filters.FilterControl.FilterType.SwitchFalse _
+     AndAlso Filter.Type <> Grid.Filters.FilterControl.FilterType.SwitchTrue Then
+                Filter.Datatype = Grid.Filters.FilterControl.FilterDatatypes.Text
             ElseIf Filter.Prop Is Nothing Then
                 Filter.SetProp()
             End If
             AddHandler Filter.PropertyChanged, AddressOf FilterControlPropertyChanged
-            Dim ApplicationMetrics As Types.UIMetrics = m_App.CurrentStyle.Metrics
+            Dim ApplicationMetrics As Forms.Metrics = m_App.CurrentStyle.Metrics
             ' Top comes from the current count, not from Index. A dropped control is therefore
             ' placed below the last row, while its list position is still Index.
             Dim Top As Integer = m_FilterControls.Count * (ApplicationMetrics.ButtonHeight + m_FiltersDistanceVertical)
@@ -451,7 +451,7 @@ Namespace Controls
             ' The loop must exit right after Remove, because changing m_FilterControls inside For
             ' Each would throw on the next step.
             For Each iFilter As Object In m_FilterControls
-                Dim Filter As Filters.FilterControl = CType(iFilter, Filters.FilterControl)
+                Dim Filter As Grid.Filters.FilterControl = CType(iFilter, Grid.Filters.FilterControl)
                 If Filter Is m_FormatFilter Then
                     RemoveHandler Filter.PropertyChanged, AddressOf FilterControlPropertyChanged
                     Filter.Control.Dispose()
@@ -472,11 +472,11 @@ Namespace Controls
         '	set the value of a filtercontrol which specified by a field
         'param	the column (filtercontrol) identifier
         'param	the value of the fitlercontrol
-        Public Sub SetFilterControl(ByVal Field As String, ByVal Value As String) Implements IFilterable.SetFilterControl
+        Public Sub SetFilterControl(ByVal Field As String, ByVal Value As String)
             ' Suppresses the refresh in FilterControlPropertyChanged while the value is set. Only
             ' the first field match (case-insensitive) receives the value.
             m_FillFiltersControls = True
-            For Each Filter As Filters.FilterControl In m_FilterControls
+            For Each Filter As Grid.Filters.FilterControl In m_FilterControls
                 If String.Equals(Filter.Field, Field, StringComparison.InvariantCultureIgnoreCase) Then
                     Filter.Prop.Value = Value
                     Exit For
@@ -494,7 +494,7 @@ Namespace Controls
 
                 ' Build the arrays
                 For i As Integer = 0 To m_FilterControls.Count - 1
-                    With CType(m_FilterControls.Item(i), Filters.FilterControl)
+                    With CType(m_FilterControls.Item(i), Grid.Filters.FilterControl)
                         ' Sort key for the tab order. The divider term is multiplied by
                         ' m_FiltersHeight, so any step in m_LeftDivider outweighs any m_Top inside
                         ' the filter area. Example with width 900 and height 120: divider 0, top
@@ -513,7 +513,7 @@ Namespace Controls
                 For i As Integer = 0 To intIndices.GetUpperBound(0)
                     ' Tab indices start at 1 in sort order. Array.Sort is not stable, so controls
                     ' with equal keys may come in any order.
-                    With CType(m_FilterControls.Item(intIndices(i)), Filters.FilterControl)
+                    With CType(m_FilterControls.Item(intIndices(i)), Grid.Filters.FilterControl)
                         .Control.TabStop = True
                         .Control.TabIndex = i + 1
                     End With
@@ -527,7 +527,7 @@ Namespace Controls
             If m_FilterControls.Count > 0 Then
                 Dim Top As Integer = m_FiltersUpperBorder
                 Dim Left As Integer = m_FiltersLeftBorder
-                For Each Filter As Filters.FilterControl In m_FilterControls
+                For Each Filter As Grid.Filters.FilterControl In m_FilterControls
                     ' Positions are rebuilt from m_Top and the stored horizontal offset. Shifts
                     ' made by MoveFilterControls that are not stored in m_Top are replaced here.
                     Filter.Control.Position = New Point(Filter(Me.Size.Width) + Left, Filter.m_Top + Top)
@@ -546,7 +546,7 @@ Namespace Controls
             End If
             Dim HighestFilterControlTop As Integer
             For Each FilterControl As Object In m_FilterControls
-                Dim Filter As Filters.FilterControl = CType(FilterControl, Filters.FilterControl)
+                Dim Filter As Grid.Filters.FilterControl = CType(FilterControl, Grid.Filters.FilterControl)
                 If (Filter.m_Top + m_App.CurrentStyle.Metrics.ButtonHeight) > HighestFilterControlTop Then
                     HighestFilterControlTop = Filter.m_Top + m_App.CurrentStyle.Metrics.ButtonHeight
                 End If
@@ -588,14 +588,14 @@ Namespace Controls
             ' value even on error, so a caller's suppression stays in force.
             m_IgnoreRefreshData = True
             Try
-                For Each CurrentFilterControl As Filters.FilterControl In m_FilterControls
+                For Each CurrentFilterControl As Grid.Filters.FilterControl In m_FilterControls
                     'Initialize Filtercontrol CD 16394
 
                     CurrentFilterControl.SetProp()
                     CurrentFilterControl.SetCaption()
                     'initialisation of the filter on "select" need the all columns filter operator
                     '-> if filter is on "all columns" don't continue to search the header
-                    If CurrentFilterControl.Type = Filters.FilterControl.FilterType.Text _
+                    If CurrentFilterControl.Type = Grid.Filters.FilterControl.FilterType.Field _
                         AndAlso String.Equals(CurrentFilterControl.Field, "all columns", StringComparison.InvariantCultureIgnoreCase) = False _
                         AndAlso CurrentFilterControl.Header Is Nothing Then
                         Dim tgHeader As Grid.TGHeaders.TGHeader

@@ -63,11 +63,11 @@ Partial Public Class TreeGrid
                 .Item("FilterCaptionKey").Value = Nothing
                 EditItem.Host("CaptionControlFilter").Enabled = False
             Else
-                .Item("FilterPosition.X").Value = FilterControl.Location(Position.Left)
+                .Item("FilterPosition.X").Value = FilterControl.Left(Size.Width)
                 EditItem.Host("InputFilterPositionX").Enabled = True
                 .Item("FilterPosition.Y").Value = FilterControl.m_Top
                 EditItem.Host("InputFilterPositionY").Enabled = True
-                .Item("FilterWidth").Value = FilterControl.Width()
+                .Item("FilterWidth").Value = FilterControl.Width(Size.Width)
                 EditItem.Host("InputFilterWidth").Enabled = True
                 .Item("FilterCaptionWidth").Value = FilterControl.Control.CaptionWidth
                 EditItem.Host("InputFilterCaptionWidth").Enabled = True
@@ -237,12 +237,12 @@ Partial Public Class TreeGrid
         End Get
     End Property
 
-    Public Function IDColumn() As String
+    Private Function IDColumn1() As String Implements IFilterable.IDColumn
         Return IDColumn
     End Function
 
 
-    Public Function FilterKeys() As String
+    Public Function FilterKeys() As String Implements IFilterable.FilterKeys
         ' THIS FUNCTION IS KEPT FOR AUTOMATIC FILTER VALUE DEFINTION
         ' SO RETURN EMPTY STRINGS !
         Dim lngDefaultFilterKey As String
@@ -261,10 +261,10 @@ Partial Public Class TreeGrid
 
         Return lngDefaultFilterKey
     End Function
-    Public Function FilterWizardConfigurationKey() As String
+    Public Function FilterWizardConfigurationKey() As String Implements IFilterable.FilterWizardConfigurationKey
         Return AdvancedFilterKey
     End Function
-    Public Function IsMatching(ByVal Key As String) As Boolean
+    Public Function IsMatching(ByVal Key As String) As Boolean Implements IFilterable.IsMatching
 
         Dim lngOnFilterMatching As New OnFilterMatching
         lngOnFilterMatching.Key = Key
@@ -460,19 +460,19 @@ Partial Public Class TreeGrid
     ''' </summary>
     Private Function IsRuleMatching(ByVal RowIndex As Integer, ByVal Rule As TGRule) As Boolean
         With Rule
-            If .CompareColumn Is Nothing Then Exit Function
-            If .CompareColumn.m_FieldIndex < 0 Then Exit Function
-            Select Case m_Table.Columns(.CompareColumn.m_FieldIndex).DataType
-                Case DataTypeEnum.Boolean
-                    If Rule.Compare(CBool(Me.m_Table.GetValue(RowIndex, .CompareColumn.m_FieldIndex))) Then Return True
-                Case DataTypeEnum.DBKey, DataTypeEnum.Integer, DataTypeEnum.RelationshipIntegrity, DataTypeEnum.Number
-                    If Rule.Compare(CLng(Me.m_Table.GetValue(RowIndex, .CompareColumn.m_FieldIndex))) Then Return True
-                Case DataTypeEnum.Decimal
-                    If Rule.Compare(CDbl(Me.m_Table.GetValue(RowIndex, .CompareColumn.m_FieldIndex))) Then Return True
-                Case DataTypeEnum.Date
-                    If Rule.Compare(CDate(Me.m_Table.GetValue(RowIndex, .CompareColumn.m_FieldIndex))) Then Return True
-                Case DataTypeEnum.Password, DataTypeEnum.Text
-                    If Rule.Compare(CStr(Me.m_Table.GetValue(RowIndex, .CompareColumn.m_FieldIndex))) Then Return True
+            If .Header Is Nothing Then Exit Function
+            If .Header.m_FieldIndex < 0 Then Exit Function
+            Select Case m_Table.Columns.Column(.Header.m_FieldIndex).DataType
+                Case DataTypeEnum.tBoolean
+                    If Rule.Compare(CBool(Me.m_Table.GetValue(RowIndex, .Header.m_FieldIndex))) Then Return True
+                Case DataTypeEnum.tLong, DataTypeEnum.tInteger, DataTypeEnum.tShort, DataTypeEnum.tDecimal
+                    If Rule.Compare(CLng(Me.m_Table.GetValue(RowIndex, .Header.m_FieldIndex))) Then Return True
+                Case DataTypeEnum.tDecimal
+                    If Rule.Compare(CDbl(Me.m_Table.GetValue(RowIndex, .Header.m_FieldIndex))) Then Return True
+                Case DataTypeEnum.tDate
+                    If Rule.Compare(CDate(Me.m_Table.GetValue(RowIndex, .Header.m_FieldIndex))) Then Return True
+                Case DataTypeEnum.tString, DataTypeEnum.tString
+                    If Rule.Compare(CStr(Me.m_Table.GetValue(RowIndex, .Header.m_FieldIndex))) Then Return True
             End Select
         End With
     End Function
@@ -513,7 +513,7 @@ Partial Public Class TreeGrid
             ' The row's value is used as the item ID for the lookup.
             If Column.IDColumn = False Then Return Nothing
             Select Case Column.DataType
-                Case DataTypeEnum.DBKey, DataTypeEnum.Integer, DataTypeEnum.RelationshipIntegrity
+                Case DataTypeEnum.tLong, DataTypeEnum.tInteger, DataTypeEnum.tShort
                 Case Else : Return Nothing
             End Select
 
@@ -531,7 +531,7 @@ Partial Public Class TreeGrid
         Return m_Portal.GridItemRules.GetColumnRule(ColumnName) IsNot Nothing
     End Function
 
-    Private Function GetMatchingRules(ByVal CurrentRowNode As Node, Optional ByVal GroupedRowText As String = "") As ArrayList
+    Private Function GetMatchingRules(ByVal CurrentRowNode As TGNodes.Node, Optional ByVal GroupedRowText As String = "") As ArrayList
         Dim lngRules As New ArrayList()
         ' A DataLink of -1 marks a grouped row with no data row of its own. Its rules come from
         ' every table row whose grouping-column text equals GroupedRowText. The grouping header is
@@ -564,7 +564,7 @@ Partial Public Class TreeGrid
         Return lngRules
     End Function
 
-    Private Function GetMatchingGridRule(ByVal Rules As ArrayList, ByVal RowIndex As Integer, ByVal CurrentRowNode As Node, ByVal RuleIndex As Integer) As ArrayList
+    Private Function GetMatchingGridRule(ByVal Rules As ArrayList, ByVal RowIndex As Integer, ByVal CurrentRowNode As TGNodes.Node, ByVal RuleIndex As Integer) As ArrayList
         Dim lngOnlyCurrentColumn As Boolean = True
 
         Dim lngRuleMatched As TGRule = Me.m_Rules.CheckIfRuleMatched(RowIndex, RuleIndex)
@@ -575,7 +575,7 @@ Partial Public Class TreeGrid
                 If lngRuleMatched.ApplyColumn Is Nothing Then
                     Rules.Add(lngRuleMatched)
                 Else
-                    Dim lngParentRowNode As Node = Me.m_RowNodes(CurrentRowNode.ParentIndex)
+                    Dim lngParentRowNode As TGNodes.Node = Me.m_RowNodes(CurrentRowNode.ParentIndex)
                     Dim lngParentRuleMatched As TGRule = Me.m_Rules.CheckIfRuleMatched(CStr(lngParentRowNode.SortKey), RuleIndex)
                     If lngParentRuleMatched Is Nothing OrElse
                         lngParentRuleMatched.ApplyColumn.m_FieldIndex <> Me.m_RowGCHeaders(lngParentRowNode.Level - 1).m_FieldIndex Then
@@ -589,7 +589,7 @@ Partial Public Class TreeGrid
         Return Rules
     End Function
 
-    Private Function GetMatchingGlobalRules(ByVal Rules As ArrayList, ByVal RowIndex As Integer, ByVal RowNode As Node, Optional ByVal ForColumn As TGHeader = Nothing) As ArrayList
+    Private Function GetMatchingGlobalRules(ByVal Rules As ArrayList, ByVal RowIndex As Integer, ByVal RowNode As TGNodes.Node, Optional ByVal ForColumn As TGHeader = Nothing) As ArrayList
         Dim lngColumnCount As Integer = 1
         If ForColumn Is Nothing Then lngColumnCount = m_Table.Columns.Count
         Dim lngOnlyCurrentColumn As Boolean = True
@@ -598,10 +598,10 @@ Partial Public Class TreeGrid
             Dim lngColunIndex As Integer = lngColumnIndex
             ' With ForColumn given, only that column is checked, found by its FieldName. Otherwise
             ' every table column is checked.
-            If ForColumn IsNot Nothing Then lngColunIndex = m_Table.Columns.Item(ForColumn.FieldName).Index
+            If ForColumn IsNot Nothing Then lngColunIndex = m_Table.Columns.Column(ForColumn.FieldName).Index
 
-            Dim lngGlobalItemRule As TGRule = Me.GetMatchingGlobalItemRule(RowIndex, m_Table.Columns.Item(lngColunIndex))
-            Dim lngGlobalColumnRules() As TGRule = Me.GetMatchingGlobalColumnRules(RowIndex, m_Table.Columns.Item(lngColunIndex))
+            Dim lngGlobalItemRule As TGRule = Me.GetMatchingGlobalItemRule(RowIndex, m_Table.Columns.Column(lngColunIndex))
+            Dim lngGlobalColumnRules() As TGRule = Me.GetMatchingGlobalColumnRules(RowIndex, m_Table.Columns.Column(lngColunIndex))
 
             If lngGlobalItemRule IsNot Nothing Then
                 Me.AddGlobalRule(Rules, lngGlobalItemRule, RowNode, lngColunIndex, lngOnlyCurrentColumn)
@@ -620,13 +620,13 @@ Partial Public Class TreeGrid
         Return Rules
     End Function
 
-    Private Sub AddGlobalRule(ByVal Rules As ArrayList, ByVal Rule As TGRule, ByVal RowNode As Node, ByVal ColumnIndex As Integer, ByVal CheckGroupedRow As Boolean)
+    Private Sub AddGlobalRule(ByVal Rules As ArrayList, ByVal Rule As TGRule, ByVal RowNode As TGNodes.Node, ByVal ColumnIndex As Integer, ByVal CheckGroupedRow As Boolean)
         If Not CheckGroupedRow AndAlso
             Me.m_Style = StyleTypes.Normal AndAlso RowNode.Level > 1 Then
             Try
                 Dim lngFirstRowHeader As TGHeader = Me.m_RowGCHeaders(Me.m_RowNodes(RowNode.ParentIndex).Level - 1)
                 If lngFirstRowHeader IsNot Nothing AndAlso
-                    lngFirstRowHeader.FieldName <> Me.m_Table.Columns.Item(ColumnIndex).Name Then
+                    lngFirstRowHeader.FieldName <> Me.m_Table.Columns.Column(ColumnIndex).Name Then
 
                     Rules.Add(Rule)
                 End If
@@ -658,16 +658,16 @@ Partial Public Class TreeGrid
         Dim lngIndex As Integer
         ' The new rule goes right after the selected item. With nothing selected the index stays 0
         ' and the rule goes first, and an IndexOf result of -1 also gives 0.
-        If Me.m_ListRules.ListItems.SelectedItem IsNot Nothing Then lngIndex = Array.IndexOf(Me.m_ListRules.ListItems.m_Items, Me.m_ListRules.ListItems.SelectedItem) + 1
+        If Me.m_ListRules.abf.SelectedItem IsNot Nothing Then lngIndex = Array.IndexOf(Me.m_ListRules.abf.m_Items, Me.m_ListRules.abf.SelectedItem) + 1
 
         ' Item is ByRef, so a new ListItem wrapping the new rule is handed back to the list.
         If Item Is Nothing Then ' New Rule
             m_Rules.AddAt(lngIndex)
             Dim lngRule As TGRule = m_Rules(lngIndex)
 
-            Dim lngDisplayName As String = Me.GetRuleDisplayName(Me.m_ListRules.ListItems, lngRule)
+            Dim lngDisplayName As String = Me.GetRuleDisplayName(Me.m_ListRules.abf, lngRule)
 
-            Item = New ListItem(lngRule, lngDisplayName, Me.m_ListRules.ListItems)
+            Item = New ListItem(lngRule, lngDisplayName, Me.m_ListRules.abf)
         ElseIf TypeOf (Item.Key) Is TGRule Then
             Me.m_Rules.Insert(lngIndex, CType(Item.Key, TGRule))
         Else
@@ -684,13 +684,13 @@ Partial Public Class TreeGrid
         ' editor, m_FormatRule, not one read from Item.
         If Me.m_FormatRule IsNot Nothing AndAlso Not Me.m_FillFormatRule Then
             Me.m_Rules.Remove(Me.m_FormatRule)
-            Dim lngSelected As ListItem = Me.m_ListRules.ListItems.SelectedItem
+            Dim lngSelected As ListItem = Me.m_ListRules.abf.SelectedItem
             ' After removal the editor follows the selected item, or else the first item, or else
             ' it is cleared.
             If lngSelected Is Nothing Then
-                If Me.m_ListRules.ListItems.Count > 0 Then
-                    Me.m_ListRules.ListItems(0).Selected = True
-                    Dim lngRule As TGRule = CType(Me.m_ListRules.ListItems(0).Key, TGRule)
+                If Me.m_ListRules.abf.Count > 0 Then
+                    Me.m_ListRules.abf(0).Selected = True
+                    Dim lngRule As TGRule = CType(Me.m_ListRules.abf(0).Key, TGRule)
                     SetFormatRule(lngRule, m_EditItem, True)
                 Else
                     SetFormatRule(Nothing, m_EditItem, True)

@@ -150,8 +150,8 @@ Namespace Controls
       Else
         ' Browsing for a value is offered only for Equal/NotEqual on a field that can be browsed.
         Try
-          If r.Value(True) IsNot Nothing AndAlso (r.Operator = TGRules.RuleOperator.Equal OrElse r.Operator = TGRules.RuleOperator.NotEqual) _
-            AndAlso EditControlMethods.IsPropertyAbleToBrowse(DefaultBusinessObjectInfo, m_Portal.ConfigurationInfo.BusinessObjectInfos, r.Value(True).FieldName) Then
+          If r.Header(True) IsNot Nothing AndAlso (r.Operator = TGRules.RuleOperator.Equal OrElse r.Operator = TGRules.RuleOperator.NotEqual) _
+            AndAlso EditControlMethods.IsPropertyAbleToBrowse(DefaultBusinessObjectInfo, m_Portal.ConfigurationInfo.BusinessObjectInfos, r.Header(True).FieldName) Then
             Edititem.Host("ButtonRuleBrowseValue1").Enabled = True
           Else
             Edititem.Host("ButtonRuleBrowseValue1").Enabled = False
@@ -160,7 +160,7 @@ Namespace Controls
 
         End Try
 
-        props("RuleColumn").Value = r.Value(True)
+        props("RuleColumn").Value = r.Header(True)
         If FillColumnListItems Then
           Dim Items As ListItems = GetUsedFieldsListItems()
 
@@ -207,7 +207,7 @@ Namespace Controls
 
               Try
                 Dim itemid As Long = m_Portal.GetItemIDbyGUID(itemGuid)
-                Dim itemcaption As String = m_Portal.Cache.GetItemText(itemid, m_FormatRule.Value(True).m_TranslateFormat)
+                Dim itemcaption As String = m_Portal.Cache.GetItemText(itemid, m_FormatRule.Header(True).m_TranslateFormat)
                 props("RuleValue2").Value = itemcaption
               Catch ex As Exception
 
@@ -580,11 +580,11 @@ Namespace Controls
                 AddToHierarchicalCreatedItems(ni, info)
               End If
             Else
-              act.Invoke(Nothing)
+              act.Invoke(CType(Nothing, Database.DBScript))
 
             End If
           Else
-            act.Invoke(Nothing)
+            act.Invoke(CType(Nothing, Database.DBScript))
 
           End If
         ElseIf act.Type = ActionInfo.ActionType.Method AndAlso CType(act.GetParameter("name"), String) = "CopyItem" Then
@@ -602,12 +602,12 @@ Namespace Controls
               End If
             Next
           Else
-            act.Invoke(Nothing)
+            act.Invoke(CType(Nothing, Database.DBScript))
           End If
 
 
         ElseIf act.Type = ActionInfo.ActionType.PropertyChange Then
-          act.Invoke(Nothing)
+          act.Invoke(CType(Nothing, Database.DBScript))
         ElseIf act.Type = ActionInfo.ActionType.PhoneCall Then
           ' Tries the direct menu path first, then the path nested under the action key. The
           ' result, even Nothing, is passed to Invoke.
@@ -624,7 +624,7 @@ Namespace Controls
           If mi Is Nothing Then mi = MenuItem.Item(Name & ".ObjectActions." & act.Key & "." & Key)
           act.Invoke(mi)
         Else
-          act.Invoke(Nothing)
+          act.Invoke(CType(Nothing, Database.DBScript))
 
         End If
 
@@ -712,7 +712,7 @@ Namespace Controls
                 End While
               End If
             Catch e As Exception
-              Trace.WriteLine(e.ToString)
+              System.Diagnostics.Trace.WriteLine(e.ToString)
             Finally
               m_ItemReadHandled = False
               doRefresh = True

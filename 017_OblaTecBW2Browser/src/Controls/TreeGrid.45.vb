@@ -104,7 +104,7 @@ Namespace Controls
             CType(Me.AddField(columnName, True), Infos.IInternalUpdatableGridColumnInfo).Guid = columnGuid
         End Sub
 
-        Private Function GetColumn(ByVal columnGuid As String) As Infos.IUpdatableGridColumnInfo Implements IUpdatableGridInfo.GetColumn
+        Private Function GetColumn(ByVal columnGuid As String) As IUpdatableGridColumnInfo Implements IUpdatableGridInfo.GetColumn
             ' The lookup is by guid, so it only finds columns whose Guid was set, for example
             ' through AddColumn.
             Return Me.GetHeaderByGUID(columnGuid)
@@ -123,28 +123,28 @@ Namespace Controls
 
             Public Property Table() As Table
                 Get
-                    Return CType(MyBase.Item("Table"), Table)
+                    Return CType(MyBase.Argument("Table"), Table)
                 End Get
                 Set(ByVal Value As Table)
-                    MyBase.Item("Table") = Value
+                    MyBase.Argument("Table") = Value
                 End Set
             End Property
 
             Public Property SelectedIDs() As Long()
                 Get
-                    Return CType(MyBase.Item("SelectedIDs"), Long())
+                    Return CType(MyBase.Argument("SelectedIDs"), Long())
                 End Get
                 Set(ByVal Value As Long())
-                    MyBase.Item("SelectedIDs") = Value
+                    MyBase.Argument("SelectedIDs") = Value
                 End Set
             End Property
 
             Public Property IsAbleToReceiveMoreData() As Boolean
                 Get
-                    Return CType(MyBase.Item("IsAbleToReceiveMoreData"), Boolean)
+                    Return CType(MyBase.Argument("IsAbleToReceiveMoreData"), Boolean)
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("IsAbleToReceiveMoreData") = Value
+                    MyBase.Argument("IsAbleToReceiveMoreData") = Value
                 End Set
             End Property
 
@@ -171,10 +171,10 @@ Namespace Controls
                 Get
                     ' A missing or Nothing key is returned as an empty string, so callers can
                     ' compare it without a null check.
-                    Return If(CStr(MyBase.Item("Key")), "")
+                    Return If(CStr(MyBase.Argument("Key")), "")
                 End Get
                 Set(ByVal Value As String)
-                    MyBase.Item("Key") = Value
+                    MyBase.Argument("Key") = Value
                 End Set
             End Property
 
@@ -184,73 +184,73 @@ Namespace Controls
             ''' </summary>
             Public Property Source_ID() As Long
                 Get
-                    Return CLng(MyBase.Item("SourceID"))
+                    Return CLng(MyBase.Argument("SourceID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("SourceID") = Value
+                    MyBase.Argument("SourceID") = Value
                 End Set
             End Property
 
             Public Property Source_BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("SourceBOID"))
+                    Return CLng(MyBase.Argument("SourceBOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("SourceBOID") = Value
+                    MyBase.Argument("SourceBOID") = Value
                 End Set
             End Property
 
             Public Property Source_ParentID() As Long
                 Get
-                    Return CLng(MyBase.Item("SourceParentID"))
+                    Return CLng(MyBase.Argument("SourceParentID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("SourceParentID") = Value
+                    MyBase.Argument("SourceParentID") = Value
                 End Set
             End Property
 
             Public Property SourcePrevious_ID() As Long
                 Get
-                    Return CLng(MyBase.Item("SourcePreviousID"))
+                    Return CLng(MyBase.Argument("SourcePreviousID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("SourcePreviousID") = Value
+                    MyBase.Argument("SourcePreviousID") = Value
                 End Set
             End Property
 
             Public Property SourcePrevious_BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("SourcePreviousBOID"))
+                    Return CLng(MyBase.Argument("SourcePreviousBOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("SourcePreviousBOID") = Value
+                    MyBase.Argument("SourcePreviousBOID") = Value
                 End Set
             End Property
 
             Public Property SourceNext_ID() As Long
                 Get
-                    Return CLng(MyBase.Item("SourceNextID"))
+                    Return CLng(MyBase.Argument("SourceNextID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("SourceNextID") = Value
+                    MyBase.Argument("SourceNextID") = Value
                 End Set
             End Property
 
             Public Property SourceNext_BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("SourceNextBOID"))
+                    Return CLng(MyBase.Argument("SourceNextBOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("SourceNextBOID") = Value
+                    MyBase.Argument("SourceNextBOID") = Value
                 End Set
             End Property
 
             Public Property [Return]() As Boolean
                 Get
-                    Return CType(MyBase.Item("Return"), Boolean)
+                    Return CType(MyBase.Argument("Return"), Boolean)
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("Return") = Value
+                    MyBase.Argument("Return") = Value
                 End Set
             End Property
 
@@ -266,28 +266,28 @@ Namespace Controls
 
             Public Property DragSource_ID() As Long
                 Get
-                    Return CLng(MyBase.Item("DragSource_ID"))
+                    Return CLng(MyBase.Argument("DragSource_ID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DragSource_ID") = Value
+                    MyBase.Argument("DragSource_ID") = Value
                 End Set
             End Property
 
             Public Property DragSource_BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("DragSource_BOID"))
+                    Return CLng(MyBase.Argument("DragSource_BOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DragSource_BOID") = Value
+                    MyBase.Argument("DragSource_BOID") = Value
                 End Set
             End Property
 
             Public Property ControlPressed() As Boolean
                 Get
-                    Return CType(MyBase.Item("ControlPressed"), Boolean)
+                    Return CType(MyBase.Argument("ControlPressed"), Boolean)
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("ControlPressed") = Value
+                    MyBase.Argument("ControlPressed") = Value
                 End Set
             End Property
 
@@ -296,10 +296,10 @@ Namespace Controls
             ''' </summary>
             Public Property DragAllowed() As Boolean
                 Get
-                    Return CType(MyBase.Item("Drag_Allowed"), Boolean)
+                    Return CType(MyBase.Argument("Drag_Allowed"), Boolean)
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("Drag_Allowed") = Value
+                    MyBase.Argument("Drag_Allowed") = Value
                 End Set
             End Property
 
@@ -318,64 +318,64 @@ Namespace Controls
 
             Public Property DragSource_ID() As Long
                 Get
-                    Return CLng(MyBase.Item("DragSource_ID"))
+                    Return CLng(MyBase.Argument("DragSource_ID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DragSource_ID") = Value
+                    MyBase.Argument("DragSource_ID") = Value
                 End Set
             End Property
 
             Public Property DragSource_BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("DragSource_BOID"))
+                    Return CLng(MyBase.Argument("DragSource_BOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DragSource_BOID") = Value
+                    MyBase.Argument("DragSource_BOID") = Value
                 End Set
             End Property
 
             Public Property DragSource_ParentID() As Long
                 Get
-                    Return CLng(MyBase.Item("DragSource_ParentID"))
+                    Return CLng(MyBase.Argument("DragSource_ParentID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DragSource_ParentID") = Value
+                    MyBase.Argument("DragSource_ParentID") = Value
                 End Set
             End Property
 
             Public Property DropTarget_ID() As Long
                 Get
-                    Return CLng(MyBase.Item("DropTarget_ID"))
+                    Return CLng(MyBase.Argument("DropTarget_ID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DropTarget_ID") = Value
+                    MyBase.Argument("DropTarget_ID") = Value
                 End Set
             End Property
 
             Public Property DropTarget_BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("DropTarget_BOID"))
+                    Return CLng(MyBase.Argument("DropTarget_BOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DropTarget_BOID") = Value
+                    MyBase.Argument("DropTarget_BOID") = Value
                 End Set
             End Property
 
             Public Property DropTarget_ParentID() As Long
                 Get
-                    Return CLng(MyBase.Item("DropTarget_ParentID"))
+                    Return CLng(MyBase.Argument("DropTarget_ParentID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DropTarget_ParentID") = Value
+                    MyBase.Argument("DropTarget_ParentID") = Value
                 End Set
             End Property
 
             Public Property ControlPressed() As Boolean
                 Get
-                    Return CType(MyBase.Item("ControlPressed"), Boolean)
+                    Return CType(MyBase.Argument("ControlPressed"), Boolean)
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("ControlPressed") = Value
+                    MyBase.Argument("ControlPressed") = Value
                 End Set
             End Property
 
@@ -384,28 +384,28 @@ Namespace Controls
             ''' </summary>
             Public Property DropAllowed() As Boolean
                 Get
-                    Return CType(MyBase.Item("Drop_Allowed"), Boolean)
+                    Return CType(MyBase.Argument("Drop_Allowed"), Boolean)
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("Drop_Allowed") = Value
+                    MyBase.Argument("Drop_Allowed") = Value
                 End Set
             End Property
 
             Public Property DropEffect() As DragDropEffects
                 Get
-                    Return CType(MyBase.Item("DropEffect"), DragDropEffects)
+                    Return CType(MyBase.Argument("DropEffect"), DragDropEffects)
                 End Get
                 Set(ByVal value As DragDropEffects)
-                    MyBase.Item("DropEffect") = value
+                    MyBase.Argument("DropEffect") = value
                 End Set
             End Property
 
             Public Property DropIntention() As DropIntention
                 Get
-                    Return CType(MyBase.Item("DropIntention"), DropIntention)
+                    Return CType(MyBase.Argument("DropIntention"), DropIntention)
                 End Get
                 Set(ByVal value As DropIntention)
-                    MyBase.Item("DropIntention") = value
+                    MyBase.Argument("DropIntention") = value
                 End Set
             End Property
 
@@ -442,10 +442,10 @@ Namespace Controls
             ''' </summary>
             Public Property DragDropEffect() As DragDropEffects
                 Get
-                    Return CType(MyBase.Item("DragDropEffect"), DragDropEffects)
+                    Return CType(MyBase.Argument("DragDropEffect"), DragDropEffects)
                 End Get
                 Set(ByVal value As DragDropEffects)
-                    MyBase.Item("DragDropEffect") = value
+                    MyBase.Argument("DragDropEffect") = value
                 End Set
             End Property
 
@@ -469,46 +469,46 @@ Namespace Controls
 
             Public Property DragSource_ID() As Long
                 Get
-                    Return CLng(MyBase.Item("DragSource_ID"))
+                    Return CLng(MyBase.Argument("DragSource_ID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DragSource_ID") = Value
+                    MyBase.Argument("DragSource_ID") = Value
                 End Set
             End Property
 
             Public Property DragSource_BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("DragSource_BOID"))
+                    Return CLng(MyBase.Argument("DragSource_BOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DragSource_BOID") = Value
+                    MyBase.Argument("DragSource_BOID") = Value
                 End Set
             End Property
 
             Public Property DropTarget_ID() As Long
                 Get
-                    Return CLng(MyBase.Item("DropTarget_ID"))
+                    Return CLng(MyBase.Argument("DropTarget_ID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DropTarget_ID") = Value
+                    MyBase.Argument("DropTarget_ID") = Value
                 End Set
             End Property
 
             Public Property DropTarget_BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("DropTarget_BOID"))
+                    Return CLng(MyBase.Argument("DropTarget_BOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("DropTarget_BOID") = Value
+                    MyBase.Argument("DropTarget_BOID") = Value
                 End Set
             End Property
 
             Public Property ControlPressed() As Boolean
                 Get
-                    Return CType(MyBase.Item("ControlPressed"), Boolean)
+                    Return CType(MyBase.Argument("ControlPressed"), Boolean)
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("ControlPressed") = Value
+                    MyBase.Argument("ControlPressed") = Value
                 End Set
             End Property
 
@@ -531,91 +531,91 @@ Namespace Controls
 
             Public Property ID() As Long
                 Get
-                    Return CLng(MyBase.Item("ID"))
+                    Return CLng(MyBase.Argument("ID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("ID") = Value
+                    MyBase.Argument("ID") = Value
                 End Set
             End Property
 
             Public Property BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("BOID"))
+                    Return CLng(MyBase.Argument("BOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("BOID") = Value
+                    MyBase.Argument("BOID") = Value
                 End Set
             End Property
 
             Public Property RowIndex() As Integer
                 Get
-                    Return CInt(MyBase.Item("RowIndex"))
+                    Return CInt(MyBase.Argument("RowIndex"))
                 End Get
                 Set(ByVal Value As Integer)
-                    MyBase.Item("RowIndex") = Value
+                    MyBase.Argument("RowIndex") = Value
                 End Set
             End Property
 
             Public Property ColumnIndex() As Integer
                 Get
-                    Return CInt(MyBase.Item("ColumnIndex"))
+                    Return CInt(MyBase.Argument("ColumnIndex"))
                 End Get
                 Set(ByVal Value As Integer)
-                    MyBase.Item("ColumnIndex") = Value
+                    MyBase.Argument("ColumnIndex") = Value
                 End Set
             End Property
 
             Public Property IsGroupedRow() As Boolean
                 Get
-                    Return CBool(MyBase.Item("IsGroupedRow"))
+                    Return CBool(MyBase.Argument("IsGroupedRow"))
                 End Get
                 Set(ByVal value As Boolean)
-                    MyBase.Item("IsGroupedRow") = value
+                    MyBase.Argument("IsGroupedRow") = value
                 End Set
             End Property
 
             Public Property IsPicture() As Boolean
                 Get
-                    Return CBool(MyBase.Item("IsPicture"))
+                    Return CBool(MyBase.Argument("IsPicture"))
                 End Get
                 Set(ByVal value As Boolean)
-                    MyBase.Item("IsPicture") = value
+                    MyBase.Argument("IsPicture") = value
                 End Set
             End Property
 
             Public Property IsLink() As Boolean
                 Get
-                    Return CBool(MyBase.Item("IsLink"))
+                    Return CBool(MyBase.Argument("IsLink"))
                 End Get
                 Set(ByVal value As Boolean)
-                    MyBase.Item("IsLink") = value
+                    MyBase.Argument("IsLink") = value
                 End Set
             End Property
 
             Public Property PrefixIcon() As Bitmap
                 Get
-                    Return CType(MyBase.Item("PrefixIcon"), Bitmap)
+                    Return CType(MyBase.Argument("PrefixIcon"), Bitmap)
                 End Get
                 Set(ByVal Value As Bitmap)
-                    MyBase.Item("PrefixIcon") = Value
+                    MyBase.Argument("PrefixIcon") = Value
                 End Set
             End Property
 
             Public Property PostfixText() As String
                 Get
-                    Return CStr(MyBase.Item("PostfixText"))
+                    Return CStr(MyBase.Argument("PostfixText"))
                 End Get
                 Set(ByVal Value As String)
-                    MyBase.Item("PostfixText") = Value
+                    MyBase.Argument("PostfixText") = Value
                 End Set
             End Property
 
             Public Property Text() As String
                 Get
-                    Return CStr(MyBase.Item("Text"))
+                    Return CStr(MyBase.Argument("Text"))
                 End Get
                 Set(ByVal Value As String)
-                    MyBase.Item("Text") = Value
+                    MyBase.Argument("Text") = Value
                 End Set
             End Property
 
@@ -634,10 +634,10 @@ Namespace Controls
 
             Public Property MenuBar() As MenuBar
                 Get
-                    Return CType(MyBase.Item("MenuBar"), MenuBar)
+                    Return CType(MyBase.Argument("MenuBar"), MenuBar)
                 End Get
                 Set(ByVal Value As MenuBar)
-                    MyBase.Item("MenuBar") = Value
+                    MyBase.Argument("MenuBar") = Value
                 End Set
             End Property
 
@@ -653,10 +653,10 @@ Namespace Controls
 
             Public Property IsBrowse() As Boolean
                 Get
-                    Return CBool(MyBase.Item("IsBrowse"))
+                    Return CBool(MyBase.Argument("IsBrowse"))
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("IsBrowse") = Value
+                    MyBase.Argument("IsBrowse") = Value
                 End Set
             End Property
 
@@ -668,46 +668,46 @@ Namespace Controls
 
             Public Property Text() As String
                 Get
-                    Return CStr(MyBase.Item("Text"))
+                    Return CStr(MyBase.Argument("Text"))
                 End Get
                 Set(ByVal Value As String)
-                    MyBase.Item("Text") = Value
+                    MyBase.Argument("Text") = Value
                 End Set
             End Property
 
             Public Property Thumbnail() As Boolean
                 Get
-                    Return CBool(MyBase.Item("Thumbnail"))
+                    Return CBool(MyBase.Argument("Thumbnail"))
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("Thumbnail") = Value
+                    MyBase.Argument("Thumbnail") = Value
                 End Set
             End Property
 
             Public Property Displaying() As Boolean
                 Get
-                    Return CBool(Me.Item("Displaying"))
+                    Return CBool(Me.Argument("Displaying"))
                 End Get
                 Set(ByVal value As Boolean)
-                    Me.Item("Displaying") = value
+                    Me.Argument("Displaying") = value
                 End Set
             End Property
 
             Public Property ColumnName() As String
                 Get
-                    Return CStr(MyBase.Item("ColumnName"))
+                    Return CStr(MyBase.Argument("ColumnName"))
                 End Get
                 Set(ByVal value As String)
-                    MyBase.Item("ColumnName") = value
+                    MyBase.Argument("ColumnName") = value
                 End Set
             End Property
 
             Public Property RowIndex() As Integer
                 Get
-                    Return CInt(Me.Item("RowIndex"))
+                    Return CInt(Me.Argument("RowIndex"))
                 End Get
                 Set(ByVal value As Integer)
-                    Me.Item("RowIndex") = value
+                    Me.Argument("RowIndex") = value
                 End Set
             End Property
 
@@ -723,55 +723,55 @@ Namespace Controls
 
             Public Property ID() As Long
                 Get
-                    Return CLng(MyBase.Item("ID"))
+                    Return CLng(MyBase.Argument("ID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("ID") = Value
+                    MyBase.Argument("ID") = Value
                 End Set
             End Property
 
             Public Property BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("BOID"))
+                    Return CLng(MyBase.Argument("BOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("BOID") = Value
+                    MyBase.Argument("BOID") = Value
                 End Set
             End Property
 
             Public Property RowIndex() As Integer
                 Get
-                    Return CInt(MyBase.Item("RowIndex"))
+                    Return CInt(MyBase.Argument("RowIndex"))
                 End Get
                 Set(ByVal Value As Integer)
-                    MyBase.Item("RowIndex") = Value
+                    MyBase.Argument("RowIndex") = Value
                 End Set
             End Property
 
             Public Property ColumnIndex() As Integer
                 Get
-                    Return CInt(MyBase.Item("ColumnIndex"))
+                    Return CInt(MyBase.Argument("ColumnIndex"))
                 End Get
                 Set(ByVal Value As Integer)
-                    MyBase.Item("ColumnIndex") = Value
+                    MyBase.Argument("ColumnIndex") = Value
                 End Set
             End Property
 
             Public Property ColumnName() As String
                 Get
-                    Return CStr(Me.Item("ColumnName"))
+                    Return CStr(Me.Argument("ColumnName"))
                 End Get
                 Set(ByVal value As String)
-                    Me.Item("ColumnName") = value
+                    Me.Argument("ColumnName") = value
                 End Set
             End Property
 
             Public Property EditProperty() As BusinessProperty
                 Get
-                    Return CType(MyBase.Item("EditProperty"), BusinessProperty)
+                    Return CType(MyBase.Argument("EditProperty"), BusinessProperty)
                 End Get
                 Set(ByVal Value As BusinessProperty)
-                    MyBase.Item("EditProperty") = Value
+                    MyBase.Argument("EditProperty") = Value
                 End Set
             End Property
 
@@ -787,46 +787,46 @@ Namespace Controls
 
             Public Property ID() As Long
                 Get
-                    Return CLng(MyBase.Item("ID"))
+                    Return CLng(MyBase.Argument("ID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("ID") = Value
+                    MyBase.Argument("ID") = Value
                 End Set
             End Property
 
             Public Property BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("BOID"))
+                    Return CLng(MyBase.Argument("BOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("BOID") = Value
+                    MyBase.Argument("BOID") = Value
                 End Set
             End Property
 
             Public Property RowIndex() As Integer
                 Get
-                    Return CInt(MyBase.Item("RowIndex"))
+                    Return CInt(MyBase.Argument("RowIndex"))
                 End Get
                 Set(ByVal Value As Integer)
-                    MyBase.Item("RowIndex") = Value
+                    MyBase.Argument("RowIndex") = Value
                 End Set
             End Property
 
             Public Property ColumnIndex() As Integer
                 Get
-                    Return CInt(MyBase.Item("ColumnIndex"))
+                    Return CInt(MyBase.Argument("ColumnIndex"))
                 End Get
                 Set(ByVal Value As Integer)
-                    MyBase.Item("ColumnIndex") = Value
+                    MyBase.Argument("ColumnIndex") = Value
                 End Set
             End Property
 
             Public Property EditProperty() As BusinessProperty
                 Get
-                    Return CType(MyBase.Item("EditProperty"), BusinessProperty)
+                    Return CType(MyBase.Argument("EditProperty"), BusinessProperty)
                 End Get
                 Set(ByVal Value As BusinessProperty)
-                    MyBase.Item("EditProperty") = Value
+                    MyBase.Argument("EditProperty") = Value
                 End Set
             End Property
 
@@ -842,55 +842,55 @@ Namespace Controls
 
             Public Property ID() As Long
                 Get
-                    Return CLng(MyBase.Item("ID"))
+                    Return CLng(MyBase.Argument("ID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("ID") = Value
+                    MyBase.Argument("ID") = Value
                 End Set
             End Property
 
             Public Property BOID() As Long
                 Get
-                    Return CLng(MyBase.Item("BOID"))
+                    Return CLng(MyBase.Argument("BOID"))
                 End Get
                 Set(ByVal Value As Long)
-                    MyBase.Item("BOID") = Value
+                    MyBase.Argument("BOID") = Value
                 End Set
             End Property
 
             Public Property RowIndex() As Integer
                 Get
-                    Return CInt(MyBase.Item("RowIndex"))
+                    Return CInt(MyBase.Argument("RowIndex"))
                 End Get
                 Set(ByVal Value As Integer)
-                    MyBase.Item("RowIndex") = Value
+                    MyBase.Argument("RowIndex") = Value
                 End Set
             End Property
 
             Public Property ColumnIndex() As Integer
                 Get
-                    Return CInt(MyBase.Item("ColumnIndex"))
+                    Return CInt(MyBase.Argument("ColumnIndex"))
                 End Get
                 Set(ByVal Value As Integer)
-                    MyBase.Item("ColumnIndex") = Value
+                    MyBase.Argument("ColumnIndex") = Value
                 End Set
             End Property
 
             Public Property EditItem() As BusinessItem
                 Get
-                    Return CType(MyBase.Item("EditItem"), BusinessItem)
+                    Return CType(MyBase.Argument("EditItem"), BusinessItem)
                 End Get
                 Set(ByVal Value As BusinessItem)
-                    MyBase.Item("EditItem") = Value
+                    MyBase.Argument("EditItem") = Value
                 End Set
             End Property
 
             Public Property EditProperty() As BusinessProperty
                 Get
-                    Return CType(MyBase.Item("EditProperty"), BusinessProperty)
+                    Return CType(MyBase.Argument("EditProperty"), BusinessProperty)
                 End Get
                 Set(ByVal Value As BusinessProperty)
-                    MyBase.Item("EditProperty") = Value
+                    MyBase.Argument("EditProperty") = Value
                 End Set
             End Property
 
@@ -909,64 +909,64 @@ Namespace Controls
 
             Property BusinessObjectInfo() As BusinessObjectInfo
                 Get
-                    Return DirectCast(Item("BusinessObjectInfo"), BusinessObjectInfo)
+                    Return DirectCast(Argument("BusinessObjectInfo"), BusinessObjectInfo)
                 End Get
                 Set(ByVal value As BusinessObjectInfo)
-                    Item("BusinessObjectInfo") = value
+                    Argument("BusinessObjectInfo") = value
                 End Set
             End Property
 
             Property CaptionKey() As String
                 Get
-                    Return CStr(Item("CaptionKey"))
+                    Return CStr(Argument("CaptionKey"))
                 End Get
                 Set(ByVal value As String)
-                    Item("CaptionKey") = value
+                    Argument("CaptionKey") = value
                 End Set
             End Property
 
             Property PictureKey() As String
                 Get
-                    Return CStr(Item("PictureKey"))
+                    Return CStr(Argument("PictureKey"))
                 End Get
                 Set(ByVal value As String)
-                    Item("PictureKey") = value
+                    Argument("PictureKey") = value
                 End Set
             End Property
 
             Property TooltipKey() As String
                 Get
-                    Return CStr(Item("TooltipKey"))
+                    Return CStr(Argument("TooltipKey"))
                 End Get
                 Set(ByVal value As String)
-                    Item("TooltipKey") = value
+                    Argument("TooltipKey") = value
                 End Set
             End Property
 
             Property MenuItem() As Tools.MenuItem
                 Get
-                    Return DirectCast(Item("MenuItem"), Tools.MenuItem)
+                    Return DirectCast(Argument("MenuItem"), Tools.MenuItem)
                 End Get
                 Set(ByVal value As Tools.MenuItem)
-                    Item("MenuItem") = value
+                    Argument("MenuItem") = value
                 End Set
             End Property
 
             Property Show() As Boolean
                 Get
-                    Return CBool(Item("Show"))
+                    Return CBool(Argument("Show"))
                 End Get
                 Set(ByVal value As Boolean)
-                    Item("Show") = value
+                    Argument("Show") = value
                 End Set
             End Property
 
             Property SortKey() As String
                 Get
-                    Return CStr(Item("SortKey"))
+                    Return CStr(Argument("SortKey"))
                 End Get
                 Set(ByVal value As String)
-                    Item("SortKey") = value
+                    Argument("SortKey") = value
                 End Set
             End Property
 
@@ -984,46 +984,46 @@ Namespace Controls
             ''' </summary>
             Public Property BusinessObjectInfo() As IBrowseable
                 Get
-                    Return CType(Item("BusinessObjectInfo"), IBrowseable)
+                    Return CType(Argument("BusinessObjectInfo"), IBrowseable)
                 End Get
                 Set(ByVal value As IBrowseable)
-                    Item("BusinessObjectInfo") = value
+                    Argument("BusinessObjectInfo") = value
                 End Set
             End Property
 
             Public Property CaptionKey() As String
                 Get
-                    Return CStr(Item("CaptionKey"))
+                    Return CStr(Argument("CaptionKey"))
                 End Get
                 Set(ByVal value As String)
-                    Item("CaptionKey") = value
+                    Argument("CaptionKey") = value
                 End Set
             End Property
 
             Public Property PictureKey() As String
                 Get
-                    Return CStr(Item("PictureKey"))
+                    Return CStr(Argument("PictureKey"))
                 End Get
                 Set(ByVal value As String)
-                    Item("PictureKey") = value
+                    Argument("PictureKey") = value
                 End Set
             End Property
 
             Public Property TooltipKey() As String
                 Get
-                    Return CStr(Item("TooltipKey"))
+                    Return CStr(Argument("TooltipKey"))
                 End Get
                 Set(ByVal value As String)
-                    Item("TooltipKey") = value
+                    Argument("TooltipKey") = value
                 End Set
             End Property
 
             Public Property NewItemMembers() As Tools.MenuItem()
                 Get
-                    Return CType(Item("NewItemMembers"), Tools.MenuItem())
+                    Return CType(Argument("NewItemMembers"), Tools.MenuItem())
                 End Get
                 Set(ByVal value As Tools.MenuItem())
-                    Item("NewItemMembers") = value
+                    Argument("NewItemMembers") = value
                 End Set
             End Property
 
@@ -1032,10 +1032,10 @@ Namespace Controls
             ''' </summary>
             Public Property ItemsSorted() As Boolean
                 Get
-                    Return CBool(Item("ItemSorted"))
+                    Return CBool(Argument("ItemSorted"))
                 End Get
                 Set(ByVal value As Boolean)
-                    Item("ItemSorted") = value
+                    Argument("ItemSorted") = value
                 End Set
             End Property
 
@@ -1054,19 +1054,19 @@ Namespace Controls
 
             Public Property Key() As String
                 Get
-                    Return CStr(MyBase.Item("Key"))
+                    Return CStr(MyBase.Argument("Key"))
                 End Get
                 Set(ByVal Value As String)
-                    MyBase.Item("Key") = Value
+                    MyBase.Argument("Key") = Value
                 End Set
             End Property
 
             Public Property IsMatching() As Boolean
                 Get
-                    Return CBool(MyBase.Item("IsMatching"))
+                    Return CBool(MyBase.Argument("IsMatching"))
                 End Get
                 Set(ByVal Value As Boolean)
-                    MyBase.Item("IsMatching") = Value
+                    MyBase.Argument("IsMatching") = Value
                 End Set
             End Property
 

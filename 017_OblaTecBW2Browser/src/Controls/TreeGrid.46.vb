@@ -36,7 +36,7 @@ Partial Public Class TreeGrid
 
 #Region " IDisposable Support "
 
-        Public Sub Dispose()
+        Public Sub Dispose() Implements IDisposable.Dispose
             ' Do not change this code.  Put cleanup code in Dispose(ByVal disposing As Boolean) above.
             Dispose(True)
             ' Cleanup has already run, so the runtime is told not to finalize this object.

@@ -51,7 +51,7 @@ Namespace Controls
 
                 ' While the container is in edit mode, the grid is drawn normally even without
                 ' access.
-                If Protection = Rights.NoAccess AndAlso Not Container.InEditmode Then
+                If Protection = RoleProtector.ProtectionLevel.FullProtection AndAlso Not Container.InEditmode Then
                     DrawLocked(Draw)
                 Else
                     Draw.Brush = m_BackBrush
@@ -405,7 +405,7 @@ Namespace Controls
                     ' and in OutlookAndHierarchy, level-1 rows are drawn as group headers.
                     ' OutlookBigIcons keeps DoIndent and never takes the header branch.
                     Select Case m_DrawingStyle
-                        Case DrawingStyleTypes.Outlook, DrawingStyleTypes.HierarchicalAndFirstLevel
+                        Case DrawingStyleTypes.Outlook, DrawingStyleTypes.OutlookAndHierarchy
                             DoIndent = False
                             If RowHeader.m_Node.Level = 1 Then
                                 FirstLevelIndent = True
@@ -583,7 +583,7 @@ Namespace Controls
             'For all columns : first col to vertically show the icon
             For j As Integer = 0 To m_VisibleColumnsHeaders.Count - 1
                 Dim ColumnHeader As Grid.TGHeaders.TGHeader = m_VisibleColumnsHeaders(j)
-                If PicToDraw Is Nothing AndAlso ColumnHeader.m_PictureBehaviour <> Grid.TGHeaders.TGHeader.PictureBehaviours.[Nothing] Then
+                If PicToDraw Is Nothing AndAlso ColumnHeader.m_PictureBehaviour <> PictureBehaviour.none Then
                     ColumnHeaderToDraw = ColumnHeader
                     PicToDraw = GetPicture(ColumnHeader, RowHeader)
                 Else

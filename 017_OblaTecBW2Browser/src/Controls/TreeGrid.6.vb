@@ -76,7 +76,7 @@ Partial Public Class TreeGrid
                     ' Remembers the header of the row that matches the keyboard-selected node
                     ' index, for single, up and down key presses only.
                     Select Case m_KeyPressed
-                        Case KeyPressed.oneKey, KeyPressed.upKey, KeyPressed.downKey
+                        Case KeyPressed.Other, KeyPressed.Up, KeyPressed.Down
                             If m_KeyPressedNodeIndex = RowHeader.m_Node.Index Then
                                 m_KeyPressedRowHeader = RowHeader
                             End If
@@ -120,7 +120,7 @@ Partial Public Class TreeGrid
                                 ByVal PosHori As BorderDrawPos, ByVal PosVert As BorderDrawPos,
                                 Optional ByVal LeftOff As Integer = 0)
 
-        Dim format As Formatting.FormatRenderer = m_Formatting.GetCellRenderer(ColHeader.m_Node, RowHeader.m_Node, AdditionalFormats)
+        Dim format As Grid.Formatting.FormatRenderer = m_Formatting.GetCellRenderer(ColHeader.m_Node, RowHeader.m_Node, AdditionalFormats)
         Dim iRecord As Integer = m_RowNodes(RowHeader.m_FieldIndex).DataLink
 
         If iRecord >= 0 AndAlso iRecord < m_Table.RowCount Then
@@ -139,7 +139,7 @@ Partial Public Class TreeGrid
             rectCell.Width = GetColumnWidth(ColHeader, RowHeader)
 
             '-- the datarow format
-            If ColHeader.m_PictureBehaviour = TGHeader.PictureBehaviours.Value Then
+            If ColHeader.m_PictureBehaviour = PictureBehaviour.none Then
                 '-- draw a value
                 Dim FormattedText As String, Value As Object
 
@@ -286,8 +286,8 @@ Partial Public Class TreeGrid
                         x = m_DataRect.Left + GetRowIndention(m_RowIndentions.GetUpperBound(0) - 1) - 1
                     End If
                     Dim rect As New Rectangle(m_DataRect.Left, visCol.m_Rect.Top, x, visCol.m_Rect.Height)
-                    Skin.ControlSkin.DrawHeaderBackground(Draw, rect, ControlState.None, 0, HeaderSubType.Grid, "")
-                    Skin.ControlSkin.DrawBorder(Draw, rect, ControlState.None, BorderStyle.BorderHeader)
+                    Skin.ControlSkin.DrawHeaderBackground(Draw, rect, ControlState.Normal, 0, HeaderSubType.Grid, "")
+                    Skin.ControlSkin.DrawBorder(Draw, rect, ControlState.Normal, BorderStyle.BorderHeader)
                 End If
 
                 '-- Draw the background after the last header
@@ -296,8 +296,8 @@ Partial Public Class TreeGrid
 
                     Dim lastcol As TGHeader = m_VisibleColumnsHeaders(m_VisibleColumnsHeaders.Count - 1)
                     Dim rect As New Rectangle(lastcol.m_Rect.Right, lastcol.m_Rect.Top, m_DataRect.Right - lastcol.m_Rect.Right, lastcol.m_Rect.Height)
-                    Skin.ControlSkin.DrawHeaderBackground(Draw, rect, ControlState.None, 0, HeaderSubType.Grid, "")
-                    Skin.ControlSkin.DrawBorder(Draw, rect, ControlState.None, BorderStyle.BorderHeader)
+                    Skin.ControlSkin.DrawHeaderBackground(Draw, rect, ControlState.Normal, 0, HeaderSubType.Grid, "")
+                    Skin.ControlSkin.DrawBorder(Draw, rect, ControlState.Normal, BorderStyle.BorderHeader)
                 End If
             Catch
             Finally
@@ -320,7 +320,7 @@ Partial Public Class TreeGrid
                 ' A standalone header gets the Alone position; otherwise the first and last
                 ' headers get the Begin and End edges, and a single header gets both.
                 If StandAlone Then
-                    PosHori = BorderDrawPos.Alone
+                    PosHori = BorderDrawPos.Middle
                 Else
                     If hh = 0 Then
                         PosHori = PosHori Or BorderDrawPos.Begin
@@ -355,7 +355,7 @@ Partial Public Class TreeGrid
 
 
         '-- draw a button
-        PosHori = BorderDrawPos.Alone
+        PosHori = BorderDrawPos.Middle
         indention = 1
 
         For cc As Integer = 0 To m_ColumnHeaders.Count - 1
@@ -392,7 +392,7 @@ Partial Public Class TreeGrid
             format = m_Formatting.GetHeaderRenderer("datahead", h.m_Node, AdditionalFormats)
 
             '-- draw a button
-            PosHori = BorderDrawPos.Alone
+            PosHori = BorderDrawPos.Middle
             ' The 16 px text indent leaves room for the expand or collapse icon drawn at the left
             ' edge of the header.
             indention = 16
@@ -402,7 +402,7 @@ Partial Public Class TreeGrid
             Dim Icon As Bitmap
             ' Group header for this node's level; level 1 uses m_RowGCHeaders(0).
             Dim head As TGHeader = m_RowGCHeaders(h.m_Node.Level - 1)
-            If head.m_PictureBehaviour = TGHeader.PictureBehaviours.Value Then
+            If head.m_PictureBehaviour = PictureBehaviour.none Then
                 '-- Get the Formatted text
                 FormattedText = GetFormattedText(h.m_Node.SortKey, head.ValueFormat)
                 '-- Draw the text
@@ -468,9 +468,9 @@ Partial Public Class TreeGrid
         End If
         ' For columns DrawPos is the horizontal border position; for rows it is the vertical one.
         If FormatKey = "col" Then
-            format.DrawOLAPCol(Draw, h, Caption, align, indention, YOffset, DrawPos, BorderDrawPos.Alone, m_DataRect.Y)
+            format.DrawOLAPCol(Draw, h, Caption, align, indention, YOffset, DrawPos, BorderDrawPos.Middle, m_DataRect.Y)
         Else
-            format.DrawOLAPRow(Draw, h, Caption, align, indention, YOffset, BorderDrawPos.Alone, DrawPos)
+            format.DrawOLAPRow(Draw, h, Caption, align, indention, YOffset, BorderDrawPos.Middle, DrawPos)
         End If
 
         If h.m_Node.ChildCount > 0 OrElse h.m_Node.Index = 0 Then
@@ -522,7 +522,7 @@ Partial Public Class TreeGrid
         '-- Draw Text only if it's not empty
         If Text <> "" Then
             Dim rngInfClip As New Region, rngClip As Region
-            Dim format As Formatting.FormatRenderer = Nothing
+            Dim format As Grid.Formatting.FormatRenderer = Nothing
             Dim rectCell As Rectangle
 
             rngClip = New Region(ClipRect)

@@ -47,7 +47,7 @@ Partial Public Class TreeGrid
                     ' When the header shows a picture, the text is not measured and 16 is used as
                     ' the caption width.
                     Dim index As Integer = 16
-                    If h.m_PictureBehaviour = PictureBehaviour.NoPicture Then
+                    If h.m_PictureBehaviour = PictureBehaviour.none Then
                         Dim Text As String = GetFormattedText(h.m_Node.SortKey, h.ValueFormat(False), -1, False)
                         index = CInt(Draw.GetTextWidth(Text))
                     End If
@@ -275,7 +275,7 @@ Partial Public Class TreeGrid
             g.Clip = Clip
 
             ' Picture columns draw nothing while a row is dragged.
-            If ColHeader.m_PictureBehaviour = PictureBehaviour.NoPicture Then
+            If ColHeader.m_PictureBehaviour = PictureBehaviour.none Then
                 Dim Text As String = GetFormattedText(m_Table.GetValue(Datalink, ColHeader.m_FieldIndex), ColHeader.ValueFormat(False), -1, False)
                 Dim textWidth As Single = g.MeasureString(Text, m_CellFont).Width
 
@@ -410,7 +410,7 @@ Partial Public Class TreeGrid
         ' Timer counts seconds, so the difference is scaled to milliseconds before it is compared
         ' with DoubleClickTime. For example, 0.3 s gives 300, which is below a 500 ms setting and
         ' counts as a double click.
-        If (Timer - m_EditClickTime) * 1000 < SystemInformation.DoubleClickTime Then
+        If (Microsoft.VisualBasic.DateAndTime.Timer - m_EditClickTime) * 1000 < SystemInformation.DoubleClickTime Then
             ' Coordinates from the edit control are moved to grid coordinates by adding the
             ' control's position.
             OnDoubleClick(x + sender.Position.X, y + sender.Position.Y)

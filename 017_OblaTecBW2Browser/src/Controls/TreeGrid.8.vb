@@ -287,7 +287,7 @@ Partial Public Class TreeGrid
         ' container is hidden and the colours are left untouched.
         If Me.m_Style = StyleTypes.OLAP Then
             If EditItem.Host.ControlNames.ContainsKey("ContainerOLAPPreferences") Then
-                EditItem.Host.ControlContainer("ContainerOLAPPreferences").Visible = True
+                CType(EditItem.Host.ControlContainer("ContainerOLAPPreferences"), Forms.Container).Visible = True
             End If
 
             If mp.Exists("OLAPColsColorOuter") Then
@@ -312,7 +312,7 @@ Partial Public Class TreeGrid
             End If
         Else
             If EditItem.Host.ControlNames.ContainsKey("ContainerOLAPPreferences") Then
-                EditItem.Host.ControlContainer("ContainerOLAPPreferences").Visible = False
+                CType(EditItem.Host.ControlContainer("ContainerOLAPPreferences"), Forms.Container).Visible = False
             End If
         End If
 

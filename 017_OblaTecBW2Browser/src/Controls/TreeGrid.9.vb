@@ -15,7 +15,7 @@ Namespace Controls
 	Partial Public Class TreeGrid
 		Inherits OblaTec.BW2Browser.Forms.Control
 		Implements OblaTec.BW2Browser.Forms.IScrollable
-		Implements OblaTec.BW2Browser.Controls.Grid.Filters.IFilterable
+		Implements IFilterable
 		Implements OblaTec.BW2Browser.Infos.IUpdatableGridInfo
 #Region " Edit Properties "
 
@@ -696,7 +696,7 @@ Namespace Controls
 						If m_FormatFilter Is Nothing OrElse m_FillFormatFilter Then Return
 						Dim NewCaptionKey As String = CStr(NewValue)
 						m_FormatFilter.CaptionKey = NewCaptionKey
-						CType(EditItem.Host("ListControls"), Tools.List).InnerList.SelectedItem.m_CurrentCaption = NewCaptionKey
+						CType(EditItem.Host("ListControls"), Tools.List).abf.SelectedItem.m_CurrentCaption = NewCaptionKey
 						CType(EditItem.Host("ListControls"), Tools.List).Refresh()
 					Case "FilterCaptionWidth"
 						If m_FormatFilter Is Nothing OrElse m_FillFormatFilter Then Return
@@ -744,23 +744,23 @@ Namespace Controls
 					'Format Rule
 					Case "RuleColumn"
 						If m_FormatRule Is Nothing OrElse m_FillFormatRule Then Return
-						m_FormatRule(True) = CType(NewValue, Grid.TGHeaders.TGHeader)
+						m_FormatRule.Header(True) = CType(NewValue, Grid.TGHeaders.TGHeader)
 						CType(EditItem.Host("ListRules"), Tools.List).Value = GetRulesListItems(m_FormatRule)
 						Try
 							' The browse button is enabled only for Equal and NotEqual. If the
 							' check throws, the button keeps its previous state.
 							If m_FormatRule.Operator = Grid.TGRules.RuleOperator.Equal OrElse m_FormatRule.Operator = Grid.TGRules.RuleOperator.NotEqual Then
-								EditItem.Host("ButtonRuleBrowseValue1").Enabled = Design.EditControlMethods.IsPropertyAbleToBrowse(Me.DefaultBusinessObjectInfo, m_Portal.ConfigurationInfo.BusinessObjectInfos, m_FormatRule(True).FieldName)
+								EditItem.Host("ButtonRuleBrowseValue1").Enabled = Design.EditControlMethods.IsPropertyAbleToBrowse(Me.DefaultBusinessObjectInfo, m_Portal.ConfigurationInfo.BusinessObjectInfos, m_FormatRule.Header(True).FieldName)
 							Else
 								EditItem.Host("ButtonRuleBrowseValue1").Enabled = False
 							End If
 						Catch
 						End Try
 						CType(EditItem.Host("ListRules"), Tools.List).Value = GetRulesListItems(m_FormatRule)
-						If m_FormatRule(True) Is Nothing Then
+						If m_FormatRule.Header(True) Is Nothing Then
 							RefreshColumnChange("")
 						Else
-							RefreshColumnChange(m_FormatRule(True).FieldName)
+							RefreshColumnChange(m_FormatRule.Header(True).FieldName)
 						End If
 					Case "RuleOperator"
 						If m_FormatRule Is Nothing OrElse m_FillFormatRule Then Return
@@ -787,7 +787,7 @@ Namespace Controls
 						' it is not already empty.
 						If m_FormatRule.Value1.IndexOf("getitemidbyguid", StringComparison.InvariantCultureIgnoreCase) <> -1 Then
 							Dim ID As Long = CLng(ReplaceSQL(m_FormatRule.Value1, True, Nothing))
-							EditItem.Properties("RuleValue2").Value = m_Portal.Cache.GetItemText(ID, m_FormatRule(True).m_TranslateFormat)
+							EditItem.Properties("RuleValue2").Value = m_Portal.Cache.GetItemText(ID, m_FormatRule.Header(True).m_TranslateFormat)
 						ElseIf m_FormatRule.Operator = Grid.TGRules.RuleOperator.Equal OrElse m_FormatRule.Operator = Grid.TGRules.RuleOperator.NotEqual Then
 							If CStr(EditItem.Properties("RuleValue2").Value) <> "" Then EditItem.Properties("RuleValue2").Value = ""
 						End If

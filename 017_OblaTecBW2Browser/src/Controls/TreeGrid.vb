@@ -67,9 +67,9 @@ Namespace Controls
     Private m_CollectLockedIDs As ArrayList
     Private m_ItemReadRegroup As Boolean
     Private m_ItemReadHandled As Boolean
-    Private m_MarkItemAsReadColumnName As String
+    Private m_MarkItemAsReadColumnName As String = "BW2ItemRead"
     Private m_MarkItemAsRead As Boolean
-    Private m_ItemLockedColumnName As String
+    Private m_ItemLockedColumnName As String = "BW2ItemLocked"
     Private m_ShowItemLocked As Boolean
     Friend m_SelectedNewItemGUID As String
     Friend m_SaveUserSettings As Boolean
@@ -152,15 +152,15 @@ Namespace Controls
     Private m_HierarchicalParentColumn As String
     Private m_HierarchicalOrderColumn As String
     Private m_HierarchicalLevelColumn As String
-    Private m_HierarchicalBW2CodeColumn As String
+    Private m_HierarchicalBW2CodeColumn As String = "BW2WBSCode"
     Private m_HierarchicalIsParentColumn As String
     Private m_HierarchicalCreatedItems As Hashtable
-    Private m_HierarchicalBW2OrderColumn As String
-    Private m_HierarchicalBW2LevelColumn As String
-    Private m_HierarchicalBW2HasChildrenColumn As String
-    Private m_HierarchicalParentPathColumn As String
+    Private m_HierarchicalBW2OrderColumn As String = "BW2Order"
+    Private m_HierarchicalBW2LevelColumn As String = "BW2Level"
+    Private m_HierarchicalBW2HasChildrenColumn As String = "BW2HasChildren"
+    Private m_HierarchicalParentPathColumn As String = "BW2ParentPath"
     Private m_HierarchicalLocalOrderColumn As String
-    Private m_HierarchicalRowSelectableColumn As String
+    Private m_HierarchicalRowSelectableColumn As String = "IsRowSelectable"
     Private m_HierarchicalUpdateOrder As Boolean
     Private m_HierarchicalUpdateParent As Boolean
     Private m_HierarchicalCustomOrderTableName As String

@@ -89,7 +89,7 @@ Public Class TreeGridMenuProvider
         ' neither is skipped.
         If m_Grid.MenuItem(menuKey) IsNot Nothing Then
             'application level navigations
-            menusToAdd.Add(m_Grid.MenuItem(menuKey))
+            menusToAdd.Add(m_Grid.MenuItem.Item(menuKey))
         ElseIf m_Grid.Container.BusinessItem IsNot Nothing Then
             Dim ownerMenu As MenuItem = m_Grid.Container.BusinessItem.Menus.FindMenuItem(menuKey)
             If ownerMenu IsNot Nothing Then
@@ -131,7 +131,7 @@ Public Class TreeGridMenuProvider
         If control Is Nothing Then
             Return False
         End If
-        If TypeOf control Is Components.Common.IRibbon Then
+        If TypeOf control Is BW2Browser.IRibbon Then
             Return True
         End If
         For Each cnt As System.Windows.Forms.Control In control.Controls

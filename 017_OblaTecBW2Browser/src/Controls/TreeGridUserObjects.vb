@@ -9,7 +9,7 @@ Namespace Controls
 	''' 	This class provides easy access to all columns in the treegrid.
 	''' </summary>
 	''' -----------------------------------------------------------------------------
-	Public Class TreeGridColumns
+	Partial Public Class TreeGridColumns
 
 		''' <summary>
 		''' This object holds no column state of its own. Every member reads the grid's header

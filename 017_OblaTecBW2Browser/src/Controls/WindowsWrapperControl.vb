@@ -88,8 +88,8 @@ Public MustInherit Class WindowsWrapperControl
 		Try
 			Dim captionWidth As Integer = GetCaptionWidth()
 
-			m_TB.Position = New Drawing.Point(captionWidth, 0)
-			m_TB.Size = New Drawing.Size(Size.Width - captionWidth, 26)
+			m_TB.Position = New System.Drawing.Point(captionWidth, 0)
+			m_TB.Size = New System.Drawing.Size(Size.Width - captionWidth, 26)
 
 			If m_TB.Visible Then
 				If m_TB.Size.Height < 26 Then
@@ -114,26 +114,26 @@ Public MustInherit Class WindowsWrapperControl
 				' Insets.Width and Insets.Height are used as right and bottom margins, not as a
 				' size. Example: element at (10,20), 200x50, caption 80, no insets or toolbar,
 				' rows area 0: r = (90,20,120,50).
-				Dim r As New Drawing.Rectangle(PositionInContainer.X + captionWidth + .Left,
+				Dim r As New System.Drawing.Rectangle(PositionInContainer.X + captionWidth + .Left,
 													PositionInContainer.Y + Container.PageRowsAreaHeight + .Top + zTop,
 													Size.Width - captionWidth - .Left - .Width,
 													Size.Height - .Top - .Height - zTop)
 
-				Dim r2 As Drawing.Rectangle
+				Dim r2 As System.Drawing.Rectangle
 
 				' In edit mode the control is clipped to 6 pixels inside the element. With the
 				' example, r3 = (16,26,188,38) and the intersection is (90,26,114,38). Outside
 				' edit mode r shrinks by 1 on each side to (91,21,118,48).
 				If Container.Editmode Then
-					Dim r3 As New Drawing.Rectangle(
+					Dim r3 As New System.Drawing.Rectangle(
 						 PositionInContainer.X + 6,
 						 PositionInContainer.Y + Container.PageRowsAreaHeight + 6,
 						 Size.Width - 12,
 						 Size.Height - 12)
 
-					r2 = Drawing.Rectangle.Intersect(r, r3)
+					r2 = System.Drawing.Rectangle.Intersect(r, r3)
 				Else
-					r2 = New Drawing.Rectangle(r.Left + 1, r.Top + 1, r.Width - 2, r.Height - 2)
+					r2 = New System.Drawing.Rectangle(r.Left + 1, r.Top + 1, r.Width - 2, r.Height - 2)
 				End If
 				m_Control.SetBounds(r2.X, r2.Y, r2.Width, r2.Height)
 
@@ -142,11 +142,11 @@ Public MustInherit Class WindowsWrapperControl
 		End If
 	End Sub
 
-	Protected Overrides Sub OnResize(ByRef Position As Drawing.Point, ByRef Size As Drawing.Size)
+	Protected Overrides Sub OnResize(ByRef Position As System.Drawing.Point, ByRef Size As System.Drawing.Size)
 		ResizeControl()
 	End Sub
 
-	Protected Overrides Sub OnMove(ByRef Position As Drawing.Point, ByRef Size As Drawing.Size)
+	Protected Overrides Sub OnMove(ByRef Position As System.Drawing.Point, ByRef Size As System.Drawing.Size)
 		ResizeControl()
 	End Sub
 
@@ -158,7 +158,7 @@ Public MustInherit Class WindowsWrapperControl
 				If Not .AutoDrawCaption _
 					AndAlso .CaptionWidth > 2 Then
 
-					DrawCaption(Draw, .CurrentCaption, New Drawing.Rectangle(0, 0, .CaptionWidth, Size.Height))
+					DrawCaption(Draw, .CurrentCaption, New System.Drawing.Rectangle(0, 0, .CaptionWidth, Size.Height))
 				End If
 			End With
 		End If
@@ -166,19 +166,19 @@ Public MustInherit Class WindowsWrapperControl
 
 	Protected Sub DrawCaption(Draw As Forms.Drawing,
 									  CurrentCaption As String,
-									  r As Drawing.Rectangle)
+									  r As System.Drawing.Rectangle)
 
 		Dim state As Skin.ControlState = Nothing
 		If Not CanReceiveFocus Then
-			state = Skin.ControlState.Disabled
+			state = OblaTec.BW2Browser.Skin.ControlState.Disabled
 		ElseIf Active Then
-			state = Skin.ControlState.Focus
+			state = OblaTec.BW2Browser.Skin.ControlState.Focus
 		End If
 		' Empty caption passes height 0. Otherwise the measured height is raised to at least
 		' ButtonHeight - 1.
 		Dim h As Integer = 0
 		If CurrentCaption <> "" Then
-			h = CInt(Draw.GetGraphics().MeasureString(CurrentCaption, Skin.ControlSkin.Font, New Drawing.SizeF(r.Width, r.Height)).Height)
+			h = CInt(Draw.GetGraphics().MeasureString(CurrentCaption, Skin.ControlSkin.Font, New System.Drawing.SizeF(r.Width, r.Height)).Height)
 			If h < Application.CurrentStyle.Metrics.ButtonHeight - 1 Then h = Application.CurrentStyle.Metrics.ButtonHeight - 1
 		End If
 		Skin.ControlSkin.DrawInputControl(
@@ -186,7 +186,7 @@ Public MustInherit Class WindowsWrapperControl
 		  r,
 		  h,
 		  state,
-		  Skin.ControlCaption.WindowsWrapperControl)
+		  OblaTec.BW2Browser.Skin.ControlCaption.WindowsWrapperControl)
 
 		Skin.ControlSkin.DrawCaption(
 		  Draw,
@@ -194,7 +194,7 @@ Public MustInherit Class WindowsWrapperControl
 		  CurrentCaption,
 		  state,
 		  0,
-		  New Skin.TextRenderInfo(Skin.TextAlignment.Left, Skin.TextAlignment.Left, Drawing.StringTrimming.EllipsisCharacter))
+		  New Skin.TextRenderInfo(OblaTec.BW2Browser.Skin.TextAlignment.Left, OblaTec.BW2Browser.Skin.TextAlignment.Left, System.Drawing.StringTrimming.EllipsisCharacter))
 
 	End Sub
 
@@ -369,20 +369,20 @@ Public MustInherit Class WindowsWrapperControl
 	Public Delegate Sub OnFillToolbarEventHandler(Toolbar As ToolBar)
 	Public Event OnFillToolbar As OnFillToolbarEventHandler
 
-	Public Delegate Sub OnResizeControlEventHandler(Position As Drawing.Point, Size As Drawing.Size)
+	Public Delegate Sub OnResizeControlEventHandler(Position As System.Drawing.Point, Size As System.Drawing.Size)
 	Public Event OnResizeControl As OnResizeControlEventHandler
 
-	Private m_FocusColor As Drawing.Color
-	Private m_NormalColor As Drawing.Color
-	Private m_DisabledColor As Drawing.Color
-	Private m_BackColor As Drawing.Color
+	Private m_FocusColor As System.Drawing.Color
+	Private m_NormalColor As System.Drawing.Color
+	Private m_DisabledColor As System.Drawing.Color
+	Private m_BackColor As System.Drawing.Color
 
 	Private WithEvents m_Control As System.Windows.Forms.Control
 
 	Private ReadOnly m_MB As New MenuBar
 	Private m_TB As ToolBar
 
-	Private m_Insets As Drawing.Rectangle = New Drawing.Rectangle(0, 0, 0, 0)
+	Private m_Insets As System.Drawing.Rectangle = New System.Drawing.Rectangle(0, 0, 0, 0)
 
 	Private m_ConfigEditItemPropsFirstTime As Boolean = True
 
@@ -417,7 +417,7 @@ Public MustInherit Class WindowsWrapperControl
 		OnUpdateMenuItems()
 	End Sub
 
-	Protected Sub ShowMenu(pt As Drawing.Point)
+	Protected Sub ShowMenu(pt As System.Drawing.Point)
 		m_MB.Clear()
 
 		OnUpdateMenuItems()
@@ -431,11 +431,11 @@ Public MustInherit Class WindowsWrapperControl
 
 	End Sub
 
-	Protected Property Insets As Drawing.Rectangle
+	Protected Property Insets As System.Drawing.Rectangle
 		Get
 			Return m_Insets
 		End Get
-		Set(value As Drawing.Rectangle)
+		Set(value As System.Drawing.Rectangle)
 			m_Insets = value
 			ResizeControl()
 			InvalidateDisplay()
@@ -473,7 +473,7 @@ Public MustInherit Class WindowsWrapperControl
 	Private Sub WindowsWrapperControl_PropertyChanged(sender As Forms.Control, PropertyName As String) Handles MyBase.PropertyChanged
 		If PropertyName = "Enabled" Then CheckState()
 	End Sub
-	Protected Overridable Function GetBackColor() As Drawing.Color
+	Protected Overridable Function GetBackColor() As System.Drawing.Color
 		' With the base ReadOnly, which is True whenever Enabled is False, this branch always
 		' gives the disabled colour. Container.Backcolor is reached only if an override of
 		' ReadOnly returns False.
@@ -496,11 +496,11 @@ Public MustInherit Class WindowsWrapperControl
 		End If
 
 	End Function
-	Public Property CurrentBackColor() As Drawing.Color
+	Public Property CurrentBackColor() As System.Drawing.Color
 		Get
 			Return m_BackColor
 		End Get
-		Set(value As Drawing.Color)
+		Set(value As System.Drawing.Color)
 			' Pushes to the inner control only on an actual change.
 			If Not m_BackColor.Equals(value) Then
 				m_BackColor = value

@@ -172,7 +172,7 @@ Namespace Database
         Protected Sub DropTable(ByVal dbs As DBScript, ByVal tablename As String)
             Dim sql As String = "SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME LIKE '" & tablename & "'"
             dbs.AddSelect("ExistsTable." & tablename, sql)
-            dbs.AddIf(DBCondition.HasRecords, "ExistsTable." & tablename)
+            dbs.AddIf(DBCondition.NonEmpty, "ExistsTable." & tablename)
             dbs.AddSQL("DROP TABLE [dbo].[" & tablename & "]")
             dbs.AddEndIf()
         End Sub
@@ -255,7 +255,7 @@ Namespace Database
             dbs.AddSelect("Exists." & tablename & "." & columnname, sql)
             ' The result name includes table and column so several checks in one script do not
             ' collide.
-            dbs.AddIf(DBCondition.HasNoRecords, "Exists." & tablename & "." & columnname)
+            dbs.AddIf(DBCondition.Empty, "Exists." & tablename & "." & columnname)
             dbs.AddSQL("ALTER TABLE [" & tablename & "] ADD [" & columnname & "] [" & datatype & "] " & size & " " & constraint & defaultconstraint)
             ' An existing text or ntext column is left as it is; only the add branch applies to
             ' those types.
@@ -358,7 +358,7 @@ Namespace Database
         Protected Sub AssertTableExists(ByVal dbs As DBScript, ByVal table As TableDefinition)
             Dim sql As String = "SELECT TABLE_NAME FROM INFORMATION_SCHEMA.TABLES WHERE TABLE_NAME LIKE '" & table.Name & "'"
             dbs.AddSelect("ExistsTable." & table.Name, sql)
-            dbs.AddIf(DBCondition.HasNoRecords, "ExistsTable." & table.Name)
+            dbs.AddIf(DBCondition.Empty, "ExistsTable." & table.Name)
             dbs.AddSQL(table.GetCreateSQL)
             dbs.AddEndIf()
         End Sub
@@ -436,23 +436,23 @@ Namespace Database
         ''' <summary>
         ''' Upgrade hooks do nothing by default; subclasses override the ones they need.
         ''' </summary>
-        Public Overridable Sub Check(ByVal dbs As DB.DBScript, ByVal version As String, ByVal portal As OblaTec.BW2Browser.General.Portal) Implements IDBImport.Check
+        Public Overridable Sub Check(ByVal dbs As DBScript, ByVal version As String, ByVal portal As Portal) Implements IDBImport.Check
 
         End Sub
 
-        Public Overridable Sub BeforeMerge(ByVal dbs As DB.DBScript, ByVal version As String, ByVal portal As OblaTec.BW2Browser.General.Portal) Implements IDBImport.BeforeMerge
+        Public Overridable Sub BeforeMerge(ByVal dbs As DBScript, ByVal version As String, ByVal portal As Portal) Implements IDBImport.BeforeMerge
 
         End Sub
 
-        Public Overridable Sub AfterMerge(ByVal dbs As DB.DBScript, ByVal version As String, ByVal portal As OblaTec.BW2Browser.General.Portal) Implements IDBImport.AfterMerge
+        Public Overridable Sub AfterMerge(ByVal dbs As DBScript, ByVal version As String, ByVal portal As Portal) Implements IDBImport.AfterMerge
 
         End Sub
 
-        Public Overridable Sub Complete(ByVal dbs As DB.DBScript, ByVal version As String, ByVal portal As OblaTec.BW2Browser.General.Portal) Implements IDBImport.Complete
+        Public Overridable Sub Complete(ByVal dbs As DBScript, ByVal version As String, ByVal portal As Portal) Implements IDBImport.Complete
 
         End Sub
 
-        Public Overridable Sub BeforeRestart(ByVal version As String, ByVal portal As OblaTec.BW2Browser.General.Portal) Implements IDBImport.BeforeRestart
+        Public Overridable Sub BeforeRestart(ByVal version As String, ByVal portal As Portal) Implements IDBImport.BeforeRestart
 
         End Sub
 

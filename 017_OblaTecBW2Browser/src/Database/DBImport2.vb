@@ -6,7 +6,7 @@ Namespace Database
         ''' <summary>
         ''' Hook run after data import; empty unless overridden.
         ''' </summary>
-        Public Overridable Sub AfterImportData(ByVal version As String, ByVal portal As OblaTec.BW2Browser.General.Portal) Implements IDBImportData.AfterImportData
+        Public Overridable Sub AfterImportData(ByVal version As String, ByVal portal As Portal) Implements IDBImportData.AfterImportData
 
         End Sub
     End Class

@@ -269,7 +269,7 @@ Namespace Database
         End Sub
 
         Public Sub AddCheck(ByVal checktype As CheckType, ByVal sqlSelect As String)
-            If checktype = BW2Global.CheckType.NullExpected AndAlso m_portal.ServerVersion < 4 Then
+            If checktype = BW2Global.CheckType.Empty AndAlso m_portal.ServerVersion < 4 Then
                 AddCommand(New StringCommand("CHECK", CByte(checktype).ToString, "SELECT 1 AS res WHERE " & Me.SubstituteProperties(sqlSelect)))
             End If
             AddCommand(New StringCommand("CHECK", CByte(checktype).ToString, Me.SubstituteProperties(sqlSelect)))
@@ -419,17 +419,17 @@ Namespace Database
                     AddSQL("DELAYED INSERT INTO tbw2CacheUpdates (CacheUpdate_Item_ID, CacheUpdate_Item_BOID, CacheUpdate_MutationType) VALUES (" _
                                 & itemID & ", " _
                                 & boi.ID & ", " _
-                                & MutationType.CacheRelated & ")")
+                                & CInt(DBMutationType.Delete) & ")")
                 Else
-                    If boi.TrackMutations = TrackMutationType.CachedPropertiesOnly Then
+                    If boi.TrackMutations = TrackMutationType.LastMutationOnly Then
                         AddSQL("DELAYED DELETE FROM tbw2CacheUpdates WHERE CacheUpdate_Item_ID = " & itemID)
                     End If
                 End If
             End If
             If boi.AllowServerEventsCreateUpdateDelete Then
-                Me.m_portal.PostServerEvent(Me, ServerEventEnum.Deleted, itemID, boi.ID, Me.m_portal.User.ID, Long.MaxValue, "", "")
+                Me.m_portal.PostServerEvent(Me, ServerEventEnum.DeleteEvent, itemID, boi.ID, Me.m_portal.User.ID, Long.MaxValue, "", "")
             Else
-                Me.m_portal.PostLocalServerEvent(Me, ServerEventEnum.Deleted, itemID, boi.ID, Me.m_portal.User.ID, Long.MaxValue, "", "")
+                Me.m_portal.PostLocalServerEvent(Me, ServerEventEnum.DeleteEvent, itemID, boi.ID, Me.m_portal.User.ID, Long.MaxValue, "", "")
             End If
 
 
@@ -483,15 +483,15 @@ Namespace Database
                     Me.AddSQL("DELAYED INSERT INTO tbw2CacheUpdates (CacheUpdate_Item_ID, CacheUpdate_Item_BOID, CacheUpdate_MutationType) VALUES (" _
                                 & itemSubQuery & ", " _
                                 & boi.ID & ", " _
-                                & MutationType.CacheRelated & ")")
+                                & CInt(DBMutationType.Delete) & ")")
                 Else
-                    If boi.TrackMutations = TrackMutationType.CachedPropertiesOnly Then
+                    If boi.TrackMutations = TrackMutationType.LastMutationOnly Then
                         Me.AddSQL("DELAYED DELETE FROM tbw2CacheUpdates WHERE CacheUpdate_Item_ID IN (" & itemSubQuery & ")")
                     End If
                 End If
             End If
             If boi.AllowServerEventsCreateUpdateDelete Then
-                Me.m_portal.PostServerEvent(Me, ServerEventEnum.Deleted, itemSubQuery, CStr(boi.ID), Me.m_portal.User.ID, Long.MaxValue, "", "")
+                Me.m_portal.PostServerEvent(Me, ServerEventEnum.DeleteEvent, itemSubQuery, CStr(boi.ID), Me.m_portal.User.ID, Long.MaxValue, "", "")
             End If
 
             Dim sRef As String = " IN (" & itemSubQuery & ")"
@@ -531,7 +531,7 @@ Namespace Database
         Public Sub AddSingleActionHistoryEntry(ByVal itemId As Long, ByVal captionKey As String, Optional ByVal openId As Long? = Nothing)
             ' The insert is wrapped in NOT EXISTS, so it runs only when no entry with the same
             ' item and key exists when the script executes.
-            Me.AddIf(DBCondition.NotExists, $"SELECT 1 FROM tbw2ItemsActions WHERE ItemAction_Item_ID = {itemId} AND ItemAction_ActionGuid LIKE {CDBStr(captionKey)}")
+            Me.AddIf(DBCondition.Empty, $"SELECT 1 FROM tbw2ItemsActions WHERE ItemAction_Item_ID = {itemId} AND ItemAction_ActionGuid LIKE {CDBStr(captionKey)}")
             AddActionHistoryEntryInner(itemId.ToString(), captionKey, openId)
             Me.AddEndIf()
         End Sub
@@ -673,14 +673,14 @@ Namespace Database
             AddSQL("UPDATE tbw2Mutations SET Mutation_Item_BOID=" & boiTo.ID & " WHERE Mutation_Item_ID=" & itemID)
             AddSQL("UPDATE tbw2CacheUpdates SET CacheUpdate_Item_BOID=" & boiTo.ID & " WHERE CacheUpdate_Item_ID=" & itemID)
             If boiFrom.AllowServerEventsCreateUpdateDelete Then
-                Me.Portal.PostServerEvent(Me, ServerEventEnum.ConvertedFrom, itemID, boiFrom.ID, Me.Portal.User.ID, Long.MaxValue, "", "")
+                Me.Portal.PostServerEvent(Me, ServerEventEnum.DeleteEvent, itemID, boiFrom.ID, Me.Portal.User.ID, Long.MaxValue, "", "")
             Else
-                Me.Portal.PostLocalServerEvent(Me, ServerEventEnum.ConvertedFrom, itemID, boiFrom.ID, Me.Portal.User.ID, Long.MaxValue, "", "")
+                Me.Portal.PostLocalServerEvent(Me, ServerEventEnum.DeleteEvent, itemID, boiFrom.ID, Me.Portal.User.ID, Long.MaxValue, "", "")
             End If
             If boiTo.AllowServerEventsCreateUpdateDelete Then
-                Me.Portal.PostServerEvent(Me, ServerEventEnum.ConvertedTo, itemID, boiTo.ID, Me.Portal.User.ID, Long.MaxValue, "", "")
+                Me.Portal.PostServerEvent(Me, ServerEventEnum.CreateEvent, itemID, boiTo.ID, Me.Portal.User.ID, Long.MaxValue, "", "")
             Else
-                Me.Portal.PostLocalServerEvent(Me, ServerEventEnum.ConvertedTo, itemID, boiTo.ID, Me.Portal.User.ID, Long.MaxValue, "", "")
+                Me.Portal.PostLocalServerEvent(Me, ServerEventEnum.CreateEvent, itemID, boiTo.ID, Me.Portal.User.ID, Long.MaxValue, "", "")
             End If
             ' Mutations are written under both the old and the new BOID.
             Me.Portal.WriteMutation(Me, CStr(itemID), boiFrom.ID)
@@ -1014,12 +1014,12 @@ Namespace Database
                             If Not SuppressServerEvents Then
                                 If m_portal.ConfigurationInfo.BusinessObjectInfos(closedItemId.Boid).AllowServerEventsLockUnlock Then
                                     query.Append(" INSERT INTO tpelriVexEvents (ServerEvent_Type_ID,ServerEvent_Item_ID,ServerEvent_Item_BOID,ServerEvent_Source_ID,ServerEvent_Destination_ID,ServerEvent_Session_ID)")
-                                    query.Append(" VALUES(").Append(ServerEventEnum.Unlock).Append(", ").Append(closedItemId.Id).Append(", ")
+                                    query.Append(" VALUES(").Append(ServerEventEnum.UnlockEvent).Append(", ").Append(closedItemId.Id).Append(", ")
                                     query.Append(closedItemId.Boid).Append(", ").Append(m_portal.User.ID).Append(", NULL, ").Append(m_portal.SessionID).Append(")")
                                 End If
                                 If serverEvents IsNot Nothing Then
                                     Dim ev As New ServerEvent
-                                    ev.ServerEvent_Type_ID = ServerEventEnum.Unlock
+                                    ev.ServerEvent_Type_ID = ServerEventEnum.UnlockEvent
                                     ev.ServerEvent_Item_ID = closedItemId.Id
                                     ev.ServerEvent_Item_BOID = closedItemId.Boid
                                     ev.ServerEvent_Source_ID = m_portal.User.ID

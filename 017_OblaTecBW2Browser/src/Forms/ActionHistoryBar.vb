@@ -732,7 +732,7 @@ Namespace Forms
               End If
               If openItemID <> 0 Then
                 Try
-                  bItem = Me.Container.BusinessItem.OpenItem(openItemID, BusinessItem.OpenStyle.ShowInDefaultWay, Nothing)
+                  bItem = Me.Container.BusinessItem.OpenItem(openItemID, BusinessItem.OpenStyle.Normal, boi:=Nothing)
                 Catch ex As Exception
                   ' A failing open is only traced; nothing is shown.
                   TraceWarning(ex)

@@ -709,7 +709,7 @@ Partial Public Class BW2Form
                 FormHost.ActiveContainer = m_oldContainer
                 ' The focus control is looked up by its stored name in the saved container. If no
                 ' active container results, the focused control's own container is used.
-                FormHost.FocusControl = m_oldContainer.Controls(m_oldFocusControl)
+                FormHost.FocusControl = m_oldContainer.Control(m_oldFocusControl)
                 If FormHost.ActiveContainer Is Nothing AndAlso FormHost.FocusControl IsNot Nothing Then
                     FormHost.ActiveContainer = FormHost.FocusControl.Container
                 End If

@@ -16,11 +16,11 @@ Namespace Forms
             ' The mask is set on every layout, and "" clears it, so a reused box does not keep an
             ' earlier mask.
             If m_UsePasswordChar Then
-                DirectCast(Me.Host("InputText"), Controls.InputControl).SetPasswordChar()
+                DirectCast(Me.Host("InputText"), BW2Browser.Controls.InputControl).SetPasswordChar("*")
             Else
-                DirectCast(Me.Host("InputText"), Controls.InputControl).SetPasswordChar("")
+                DirectCast(Me.Host("InputText"), BW2Browser.Controls.InputControl).SetPasswordChar("")
             End If
-            DirectCast(Me.Host("InputText"), Controls.InputControl).SetFocus()
+            DirectCast(Me.Host("InputText"), BW2Browser.Controls.InputControl).SetFocus()
         End Sub
 
         ''' <summary>

@@ -29,7 +29,7 @@ Public Class BalloonForm
     Private m_IconCloseActive As Icon
     Private m_IconClosePassive As Icon
 
-    Private WithEvents m_control As Controls.Control
+    Private WithEvents m_control As Forms.Control
     Private WithEvents m_box As BW2PictureBox
     Private m_boxChain As New ArrayList
 
@@ -286,11 +286,11 @@ Public Class BalloonForm
         End Set
     End Property
 
-    Public Property RelatedControl() As Controls.Control
+    Public Property RelatedControl() As Forms.Control
         Get
             Return m_control
         End Get
-        Set(ByVal Value As Controls.Control)
+        Set(ByVal Value As Forms.Control)
             Dim ctrl As System.Windows.Forms.Control
             For Each ctrl In m_boxChain
                 RemoveHandler ctrl.LocationChanged, AddressOf Me.m_boxChain_UpdatePosition
@@ -519,18 +519,18 @@ Public Class BalloonForm
         End Try
     End Sub
 
-    Private Sub m_control_Move(ByVal sender As Controls.Control, ByRef Position As System.Drawing.Point, ByRef Size As System.Drawing.Size) Handles m_control.Move
+    Private Sub m_control_Move(ByVal sender As Forms.Control, ByRef Position As System.Drawing.Point, ByRef Size As System.Drawing.Size) Handles m_control.Move
         UpdatePosition()
     End Sub
 
-    Private Sub m_control_Resize(ByVal sender As Controls.Control, ByRef Position As System.Drawing.Point, ByRef Size As System.Drawing.Size) Handles m_control.Resize
+    Private Sub m_control_Resize(ByVal sender As Forms.Control, ByRef Position As System.Drawing.Point, ByRef Size As System.Drawing.Size) Handles m_control.Resize
         UpdatePosition()
     End Sub
 
-    Private Sub m_control_DeActivate(ByVal sender As Controls.Control, ByVal NextActive As OblaTec.BW2Browser.Controls.Control) Handles m_control.DeActivate
-        ' Only the balloon registered as Controls.Control.m_BalloonForm reacts to the field losing
+    Private Sub m_control_DeActivate(ByVal sender As Forms.Control, ByVal NextActive As Forms.Control) Handles m_control.DeActivate
+        ' Only the balloon registered as Forms.Control.m_BalloonForm reacts to the field losing
         ' focus.
-        If Controls.Control.m_BalloonForm Is Me Then
+        If Forms.Control.m_BalloonForm Is Me Then
             HideBalloon()
         End If
     End Sub
@@ -548,7 +548,7 @@ Public Class BalloonForm
         End Try
     End Sub
 
-    Private Sub m_control_Hide(ByVal sender As Controls.Control) Handles m_control.Hide
+    Private Sub m_control_Hide(ByVal sender As Forms.Control) Handles m_control.Hide
         Close()
         RelatedControl = Nothing
     End Sub

@@ -34,8 +34,8 @@ Namespace Forms
 
         Protected Overrides Sub OnLayout()
             MyBase.OnLayout()
-            DirectCast(Me.Host("Prompt"), Controls.Label).CaptionKey = m_Prompt
-            DirectCast(Me.Host("Picture"), Controls.Picture).PictureKey = m_PictureKey
+            DirectCast(Me.Host("Prompt"), BW2Browser.Controls.Label).CaptionKey = m_Prompt
+            DirectCast(Me.Host("Picture"), BW2Browser.Controls.Picture).PictureKey = m_PictureKey
             Me.Host.CurrentCaption = m_Title
         End Sub
 

@@ -326,9 +326,9 @@ Namespace Forms
             Dim ir As Integer = Integer.MaxValue
             Dim c As Control = Nothing
             For i = 0 To Page.ControlCount - 1
-                If Page.Item(i).TabStop AndAlso Page.Item(i).TabIndex < ir AndAlso Page.Item(i).FocusEnabled Then
-                    c = Page.Item(i)
-                    ir = Page.Item(i).TabIndex
+                If Page.Control(i).TabStop AndAlso Page.Control(i).TabIndex < ir AndAlso Page.Control(i).FocusEnabled Then
+                    c = Page.Control(i)
+                    ir = Page.Control(i).TabIndex
                 End If
             Next i
 
@@ -710,9 +710,9 @@ Namespace Forms
                     m_Pages(i).Protector.CheckProtected(RoleProtector.ProtectionLevel.ReadWrite)
                     If fpage <> m_Pages(i).Protector.IsProtected Then rearrangecontainers = True
                     For j = 0 To m_Pages(i).ControlCount - 1
-                        Dim fct As Boolean = m_Pages(i).Item(j).m_Protector.IsProtected
-                        m_Pages(i).Item(j).CheckProtection()
-                        If fct <> m_Pages(i).Item(j).m_Protector.IsProtected Then arrangecontainerheight = True
+                        Dim fct As Boolean = m_Pages(i).Control(j).m_Protector.IsProtected
+                        m_Pages(i).Control(j).CheckProtection()
+                        If fct <> m_Pages(i).Control(j).m_Protector.IsProtected Then arrangecontainerheight = True
                     Next
                 Next
             End If
@@ -911,7 +911,7 @@ Namespace Forms
         Public Sub ProcessVisibility()
             Dim i As Integer
             For i = 0 To ControlCount - 1
-                Item(i).ProcessVisibility()
+                Control(i).ProcessVisibility()
             Next
         End Sub
         ''' <summary>
@@ -1058,9 +1058,9 @@ Namespace Forms
                     ' Pattern controls belong to page 0 and get the move and resize handlers that
                     ' drive SetHeight.
                     For i = 0 To Page.ControlCount - 1
-                        Page.Item(i).PageIndex = 0
-                        AddHandler Page.Item(i).Move, AddressOf OnControlMove
-                        AddHandler Page.Item(i).Resize, AddressOf OnControlResize
+                        Page.Control(i).PageIndex = 0
+                        AddHandler Page.Control(i).Move, AddressOf OnControlMove
+                        AddHandler Page.Control(i).Resize, AddressOf OnControlResize
                     Next
                 End If
                 br.Close()
@@ -1371,9 +1371,9 @@ Namespace Forms
                         m_PageKeys.Add(m_Pages(i).m_Key.ToLower(System.Globalization.CultureInfo.InvariantCulture), i)
                     End Try
                     For j = 0 To m_Pages(i).ControlCount - 1
-                        m_Pages(i).Item(j).PageIndex = i
-                        AddHandler m_Pages(i).Item(j).Move, AddressOf OnControlMove
-                        AddHandler m_Pages(i).Item(j).Resize, AddressOf OnControlResize
+                        m_Pages(i).Control(j).PageIndex = i
+                        AddHandler m_Pages(i).Control(j).Move, AddressOf OnControlMove
+                        AddHandler m_Pages(i).Control(j).Resize, AddressOf OnControlResize
                     Next j
                     cnt = Reader.ReadInt32
                     lastcp = Nothing
@@ -1677,7 +1677,7 @@ Namespace Forms
                     nc(j) = m_FirstChildren(i)
                     nk(j) = m_PageHotKeys(i)
                     For k = 0 To np(j).ControlCount - 1
-                        np(j).Item(k).PageIndex = j
+                        np(j).Control(k).PageIndex = j
                     Next k
                     j += 1
                 Else
@@ -1716,7 +1716,7 @@ Namespace Forms
             If m_ActivePage >= 0 AndAlso m_ActivePage < m_PageCount AndAlso m_Pages(m_ActivePage) IsNot Nothing Then
                 With m_Pages(m_ActivePage)
                     For i = 0 To .ControlCount - 1
-                        If .Item(i).Visible AndAlso .Item(i).Anchor.Bottom Then Return True
+                        If .Control(i).Visible AndAlso .Control(i).Anchor.Bottom Then Return True
                     Next
                 End With
             End If
@@ -1786,17 +1786,17 @@ Namespace Forms
             If (m_ActivePage >= 0 AndAlso m_ActivePage < m_PageCount AndAlso m_Pages(m_ActivePage) IsNot Nothing) Then
                 With m_Pages(m_ActivePage)
                     For i = 0 To .ControlCount - 1
-                        If .Item(i).Visible OrElse Editmode Then
+                        If .Control(i).Visible OrElse Editmode Then
                             Dim cs As Integer
                             If Not Editmode Then
-                                cs = .Item(i).OriginalSize.Height + PageRowsAreaHeight
+                                cs = .Control(i).OriginalSize.Height + PageRowsAreaHeight
                             Else
-                                cs = .Item(i).Size.Height + PageRowsAreaHeight
+                                cs = .Control(i).Size.Height + PageRowsAreaHeight
                             End If
                             ' The content bottom is the lowest control bottom plus the tab rows
                             ' area. A control at y 40 with height 100 and 22 for the tab rows
                             ' needs 162.
-                            ls = Math.Max(.Item(i).Position.Y + cs, ls)
+                            ls = Math.Max(.Control(i).Position.Y + cs, ls)
                             an += 1
                         End If
                     Next
@@ -1892,8 +1892,8 @@ Namespace Forms
                     If f = m_ActivePage Then Continue For
                     If m_Pages(f) Is Nothing Then Continue For
                     For cnt = 0 To m_Pages(f).ControlCount - 1
-                        If m_Pages(f).Item(cnt) IsNot Nothing Then
-                            m_Pages(f).Item(cnt).ContainerResize()
+                        If m_Pages(f).Control(cnt) IsNot Nothing Then
+                            m_Pages(f).Control(cnt).ContainerResize()
                         End If
                     Next
                 Next
@@ -2360,7 +2360,7 @@ Namespace Forms
                     If m_Pages.GetValue(i) IsNot Nothing Then
 
                         For j = 0 To CType(m_Pages.GetValue(i), Page).ControlCount - 1
-                            CType(m_Pages.GetValue(i), Page).Item(j).PageIndex = i
+                            CType(m_Pages.GetValue(i), Page).Control(j).PageIndex = i
                         Next
                     End If
                 Next
@@ -2396,7 +2396,7 @@ Namespace Forms
             ' reach a stale page.
             If (Me.m_ActivePage >= 0) Then
                 Dim evt As ControlEventArg = New ControlEventArg("PageDeactivate", Nothing)
-                evt.Item("Page") = Me.m_Pages(Me.m_ActivePage)
+                evt.Argument("Page") = Me.m_Pages(Me.m_ActivePage)
                 MyBase.RaiseControlEvent(MyBase.Host, evt)
             End If
             ' m_ChangingPage stays True from hiding the old page's children until the new chain is
@@ -2410,12 +2410,12 @@ Namespace Forms
             If m_ReallyOldActive >= 0 Then
                 Dim lastLeave As Integer = (Me.m_Pages(m_ReallyOldActive).ControlCount - 1)
                 For i = 0 To lastLeave
-                    Me.m_Pages(m_ReallyOldActive).Item(i).ContainerLeavePage()
+                    Me.m_Pages(m_ReallyOldActive).Control(i).ContainerLeavePage()
                 Next
             End If
             If (Me.m_ActivePage >= 0) Then
                 Dim e As ControlEventArg = New ControlEventArg("PageBeforeActivate", Nothing)
-                e.Item("Page") = Me.m_Pages(Me.m_ActivePage)
+                e.Argument("Page") = Me.m_Pages(Me.m_ActivePage)
                 MyBase.RaiseControlEvent(MyBase.Host, e)
             End If
             'set the new AP
@@ -2436,11 +2436,11 @@ Namespace Forms
                 'activate protection and enter procedures of all controls
                 'arrange control on pages new to this container
                 If Not m_Arranged(m_ActivePage) Then
-                    m_Pages(m_ActivePage).Item(i).ContainerResize()
+                    m_Pages(m_ActivePage).Control(i).ContainerResize()
                 End If
 
-                Me.m_Pages(Me.m_ActivePage).Item(i).m_Protector.CheckProtected(RoleProtector.ProtectionLevel.ReadWrite)
-                Me.m_Pages(Me.m_ActivePage).Item(i).ContainerEnterPage()
+                Me.m_Pages(Me.m_ActivePage).Control(i).m_Protector.CheckProtected(RoleProtector.ProtectionLevel.ReadWrite)
+                Me.m_Pages(Me.m_ActivePage).Control(i).ContainerEnterPage()
             Next
 
             m_Arranged(m_ActivePage) = True
@@ -2456,13 +2456,13 @@ Namespace Forms
             Refresh()
             Dim lastShow As Integer = (Me.m_Pages(Me.m_ActivePage).ControlCount - 1)
             For i = 0 To lastShow
-                Me.m_Pages(Me.m_ActivePage).Item(i).ProcessVisibility()
+                Me.m_Pages(Me.m_ActivePage).Control(i).ProcessVisibility()
             Next
             ' Listeners see PageDeactivate, then PageBeforeActivate, then PageActivate, the last
             ' one after controls processed their visibility.
             If (Me.m_ActivePage >= 0) Then
                 Dim evt3 As ControlEventArg = New ControlEventArg("PageActivate", Nothing)
-                evt3.Item("Page") = Me.m_Pages(Me.m_ActivePage)
+                evt3.Argument("Page") = Me.m_Pages(Me.m_ActivePage)
                 MyBase.RaiseControlEvent(MyBase.Host, evt3)
             End If
             If (MyBase.Editmode AndAlso (FormHost.SelectedControl Is Me)) Then
@@ -2624,7 +2624,7 @@ Namespace Forms
                         SetHeight()
                         Dim j As Integer
                         For j = 0 To m_Pages(m_ActivePage).ControlCount - 1
-                            m_Pages(m_ActivePage).Item(j).ContainerExpand()
+                            m_Pages(m_ActivePage).Control(j).ContainerExpand()
                         Next
                         Containers.RecomputeHeights()
                         c = GetNextPossible()
@@ -2648,7 +2648,7 @@ Namespace Forms
                         Chainarrange()
                         Dim j As Integer
                         For j = 0 To m_Pages(m_ActivePage).ControlCount - 1
-                            m_Pages(m_ActivePage).Item(j).ContainerCollapse()
+                            m_Pages(m_ActivePage).Control(j).ContainerCollapse()
                         Next
                     End If
                     Host.CalcScrollVertical()
@@ -2662,11 +2662,11 @@ Namespace Forms
                 If Box Is Nothing Then Return
                 If Box.Visible Then
                     For i = 0 To Page.ControlCount - 1
-                        Page.Item(i).ContainerShow()
+                        Page.Control(i).ContainerShow()
                     Next
                 Else
                     For i = 0 To Page.ControlCount - 1
-                        Page.Item(i).ContainerHide()
+                        Page.Control(i).ContainerHide()
                     Next
                 End If
             Catch

@@ -207,7 +207,7 @@ Namespace Forms
         Protected Overridable ReadOnly Property CanReceiveFocus() As Boolean
             Get
                 ' Only NoAccess protection prevents focus. Read-only levels can still receive it.
-                Return Me.Protection <> RoleProtector.ProtectionLevel.NoAccess
+                Return Me.Protection <> RoleProtector.ProtectionLevel.FullProtection
             End Get
         End Property
 
@@ -761,7 +761,7 @@ Namespace Forms
                             m_BalloonForm.RTFBox.SelectionColor = Color.DarkRed
                             showBalloon = True
                         End If
-                        If Not input.m_Prop.m_Info.m_ContentType = Core.ContentTypes.Normal Then
+                        If Not input.m_Prop.m_Info.m_ContentType = Infos.PropertyInfo.ContentType.ctNormal Then
                             Dim rtfstart As Integer
                             rtfstart = m_BalloonForm.RTFBox.TextLength
                             ' The caption key is the enum member name of the content type. Normal
@@ -956,7 +956,7 @@ Namespace Forms
         Private Sub BeforeOnResize(ByRef rPosition As Point, ByRef rSize As Size)
             ' Resize is ignored until the control has a valid name. m_InResize drops resizes
             ' caused by the handlers themselves.
-            If m_ControlInitState >= ControlInitState.ValidControlName AndAlso (Not m_InResize) Then
+            If m_ControlInitState >= ControlInitState.Created AndAlso (Not m_InResize) Then
                 m_InResize = True
                 If Not m_InhibitRaiseEvents Then
                     ' The event runs before OnResize, and both receive the geometry ByRef, so
@@ -976,7 +976,7 @@ Namespace Forms
         Private Sub BeforeOnMove(ByRef rPosition As Point, ByRef rSize As Size)
             ' Unlike resize, move has no reentrancy guard, so a handler that moves the control is
             ' called again.
-            If m_ControlInitState >= ControlInitState.ValidControlName Then
+            If m_ControlInitState >= ControlInitState.Created Then
                 If Not m_InhibitRaiseEvents Then
                     RaiseEvent Move(Me, rPosition, rSize)
                 End If

@@ -90,7 +90,7 @@ Partial Public Class Control
 		End If
 		For I = 0 To Max
 			If Parent Is Nothing Then
-				c = Container.Page.Item(I)
+				c = Container.Page.Control(I)
 			Else
 				c = m_Parent.m_Children(I)
 			End If
@@ -145,7 +145,7 @@ Partial Public Class Control
 		End If
 		For I = 0 To Max
 			If Parent Is Nothing Then
-				c = Container.Page.Item(I)
+				c = Container.Page.Control(I)
 			Else
 				c = m_Parent.m_Children(I)
 			End If
@@ -520,7 +520,7 @@ Partial Public Class Control
 			End If
 		End Get
 	End Property
-	Private Sub m_Portal_DesignStyleChanged()
+	Private Sub m_Portal_DesignStyleChanged() Handles m_Portal.DesignStyleChanged
 		Try
 			OnDesignStyleChanged()
 		Catch ex As Exception

@@ -181,7 +181,7 @@ Partial Public Class Control
 
 
     Friend Sub SetNewGUID()
-        m_GUID = Guid.NewGuid.ToString
+        m_GUID = System.Guid.NewGuid.ToString
     End Sub
 
     Friend Sub Init()

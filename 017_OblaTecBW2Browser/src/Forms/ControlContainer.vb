@@ -8,7 +8,7 @@ Imports OblaTec.BW2Browser.Tools
 
 Namespace Forms
     Public Class ControlContainer
-        Implements Controls.Design.IEditable
+        Implements BW2Browser.Controls.Design.IEditable
         Implements IDisposable
         Private m_Page As Page
 
@@ -377,7 +377,7 @@ Namespace Forms
         End Sub
 
 #Region " Type Content "
-        Public Overridable Function GetEditItemGUID() As String Implements Controls.Design.IEditable.GetEditItemGUID
+        Public Overridable Function GetEditItemGUID() As String Implements BW2Browser.Controls.Design.IEditable.GetEditItemGUID
             Return ""
         End Function
 
@@ -829,7 +829,7 @@ Namespace Forms
             Me.OnFillEditProperties(EditItem)
         End Sub
 
-        Private Sub IEditable_FillEditProperties(ByRef EditItem As BusinessObjects.BusinessItem) Implements Controls.Design.IEditable.FillEditProperties
+        Private Sub IEditable_FillEditProperties(ByRef EditItem As BusinessObjects.BusinessItem) Implements BW2Browser.Controls.Design.IEditable.FillEditProperties
             Me.FillEditProperties(EditItem)
         End Sub
 
@@ -852,7 +852,7 @@ Namespace Forms
             End Select
         End Sub
 
-        Private Sub IEditable_EditPropertyChanged(ByRef EditItem As BusinessObjects.BusinessItem, ByVal Name As String, ByVal NewValue As Object) Implements Controls.Design.IEditable.EditPropertyChanged
+        Private Sub IEditable_EditPropertyChanged(ByRef EditItem As BusinessObjects.BusinessItem, ByVal Name As String, ByVal NewValue As Object) Implements BW2Browser.Controls.Design.IEditable.EditPropertyChanged
             Me.EditPropertyChanged(EditItem, Name, NewValue)
         End Sub
 
@@ -863,7 +863,7 @@ Namespace Forms
             Me.OnEditControlEvent(EditItem, sender, e)
         End Sub
 
-        Private Sub IEditable_EditControlEvent(ByRef EditItem As BusinessObjects.BusinessItem, ByVal sender As Control, ByVal e As ControlEventArg) Implements Controls.Design.IEditable.EditControlEvent
+        Private Sub IEditable_EditControlEvent(ByRef EditItem As BusinessObjects.BusinessItem, ByVal sender As Control, ByVal e As ControlEventArg) Implements BW2Browser.Controls.Design.IEditable.EditControlEvent
             Me.EditControlEvent(EditItem, sender, e)
         End Sub
 
@@ -2972,7 +2972,7 @@ Namespace Forms
         ''' </summary>
         Friend Sub SavePattern(ByVal b() As Byte)
             Dim BI As BusinessObjects.BusinessItem
-            BI = Me.Host.BusinessItem.OpenItem(Me.m_Pattern.ID, BusinessObjects.BusinessItem.OpenStyle.ForEdit, Me.m_Pattern.Portal.ConfigurationInfo.BusinessObjectInfos("3231470f-6b50-41a5-827b-26280d49c25d"))
+            BI = Me.Host.BusinessItem.OpenItem(Me.m_Pattern.ID, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Me.m_Pattern.Portal.ConfigurationInfo.BusinessObjectInfos("3231470f-6b50-41a5-827b-26280d49c25d"))
             BI.Properties("Layout").Value = b
             BI.Properties("BusinessObjectInfo_LayoutXML").ManagedValue = Me.GetLayoutXML
             BI.SaveAndClose()

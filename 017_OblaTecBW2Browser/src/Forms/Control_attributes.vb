@@ -9,8 +9,11 @@ Imports System.Drawing.Imaging
 
 Namespace Forms
 	Partial Public Class Control
-		Implements Controls.Design.IEditable, IComparable, IDisposable, IntelliSensePropertyProvider
+		Implements BW2Browser.Controls.Design.IEditable, IComparable, IDisposable, IntelliSensePropertyProvider
 
+' The fields and events of this region are declared in Control.vb, with their initial values;
+' this repeat of them is left out of the build.
+#If CONTROL_ATTRIBUTE_FIELDS Then
 #Region "Variables"
 
 		Private m_IgnoreRefresh As Boolean
@@ -54,6 +57,7 @@ Namespace Forms
 		Public Event OnRefreshControl As OnRefreshControlEventHandler
 
 #End Region
+#End If
 
 #Region "Debug"
 
@@ -941,7 +945,7 @@ Namespace Forms
 		Public Sub SetFocus()
 			' Before initialisation the focus is only recorded by Name as the host's default, so
 			' Name must already be set.
-			If m_ControlInitState < ControlInitState.Initialized AndAlso Container IsNot Nothing AndAlso Container.Host IsNot Nothing Then
+			If m_ControlInitState < ControlInitState.Created AndAlso Container IsNot Nothing AndAlso Container.Host IsNot Nothing Then
 				Container.Host.SetDefaultFocusControl(Name)
 				Exit Sub
 			End If

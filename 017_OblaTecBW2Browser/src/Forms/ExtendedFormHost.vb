@@ -626,7 +626,7 @@ Public Class ExtendedFormHost
 
             m_Editmode = Value
 
-            If Style = ContainerStyle.PreviewList Then
+            If Style = FormHostStyle.Chain Then
                 ' Entering edit mode in PreviewList style with no savable container adds one, so
                 ' there is something to edit. Errors from Containers.SetEditmode are swallowed.
                 If Value AndAlso Containers.Count - Containers.NotToSaves.Count = 0 Then
@@ -636,7 +636,7 @@ Public Class ExtendedFormHost
                     Containers.SetEditmode(m_Editmode)
                 Catch
                 End Try
-            ElseIf Style > ContainerStyle.None Then
+            ElseIf Style > FormHostStyle.None Then
                 Dim i As Integer
                 For i = 0 To m_Containers.GetUpperBound(0)
                     m_Containers(i).Editmode = Value

@@ -28,8 +28,8 @@ Friend Class Filter
             ' Set before the properties are added so that seeding them does not trigger the
             ' write-back. The Finally clears it even if a property lookup throws.
             m_IgnorePropertyChange = True
-            Me.Properties.Add("Runtime_ResolveValues", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unknown, 0)
-            Me.Properties.Add("Runtime_ResolveFilters", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unknown, 0)
+            Me.Properties.Add("Runtime_ResolveValues", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_ResolveFilters", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
             ' init resolve type according resolve booleans
             If (Me.Properties.Exists("Filter_Resolve_Type")) Then
@@ -41,7 +41,7 @@ Friend Class Filter
             End If
 
             ' add "ExpandType" property and init listitems (no databinding required)
-            Me.Properties.Add("Runtime_ExpandType", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unknown, 0)
+            Me.Properties.Add("Runtime_ExpandType", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
             Dim listItems As New OblaTec.BW2Browser.Tools.ListItems(True)
             listItems.Add(Filters.ExpandType.BusinessObject, "ExpandType_1")
             Me.Properties("Runtime_ExpandType").ListItems = listItems
@@ -219,7 +219,7 @@ Friend Class Filter
             newFilter = Me.CreateItemCopy
 
             ' then we assign a new code to the copy
-            newFilter.Properties("Translation_Code").Value = Guid.NewGuid.ToString()
+            newFilter.Properties("Translation_Code").Value = System.Guid.NewGuid.ToString()
 
             ' we wait the end of dialog process before continue
             newFilter.ShowDialog()

@@ -18,7 +18,7 @@ Friend MustInherit Class FilterBrowser
     Protected Function GetFilters(ByVal Control As OblaTec.BW2Browser.Forms.Control) As OblaTec.BW2Browser.Forms.Filters
         Dim Filters As OblaTec.BW2Browser.Forms.Filters
 
-        If TypeOf (m_Control) Is OblaTec.BW2Browser.Controls.IFilterableControl Then Filters = CType(m_Control, OblaTec.BW2Browser.Controls.IFilterableControl).Filters
+        If TypeOf (m_Control) Is OblaTec.BW2Browser.Forms.IFilterableControl Then Filters = CType(m_Control, OblaTec.BW2Browser.Forms.IFilterableControl).Filters
         Return Filters
     End Function
 #End Region
@@ -308,7 +308,7 @@ Friend MustInherit Class FilterBrowser
                                 ' opened ones are shown modeless.
                                 If Not Me.Portal.User.IsSolutionDeveloper Then OpenStyle = OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly
 
-                                Dim Filter As Filter = CType(Me.OpenItem(CLng(.InnerTable.GetValue("Filter_ID")), OpenStyle, Nothing), Filter)
+                                Dim Filter As Filter = CType(Me.OpenItem(CLng(.InnerTable.GetValue("Filter_ID")), OpenStyle, boi:=Nothing), Filter)
                                 Filter.m_Filters = Filters
                                 Filter.Show()
                             End With

@@ -224,8 +224,8 @@ Public Class Filters
         If m_ControlUserSettings IsNot Nothing Then
             ' The table is written even when empty, so a cleared history replaces the saved one.
             Dim tb As New Table
-            tb.Columns.Add("GUID", DataTypeEnum.dtString)
-            tb.Columns.Add("DateTime", DataTypeEnum.dtDateTime)
+            tb.Columns.Add("GUID", DataTypeEnum.tString)
+            tb.Columns.Add("DateTime", DataTypeEnum.tDate)
             If Count > 0 Then
                 tb.Rows.Add(Count)
                 For RIndex As Integer = 0 To Count - 1
@@ -852,8 +852,8 @@ Public Class Filters
             If Table Is Nothing OrElse Table.RowCount <= 0 Then Return Nothing
 
             Dim MatchingFilters As Table = New Table
-            MatchingFilters.Columns.Add("PropertyName", DataTypeEnum.dtString)
-            MatchingFilters.Columns.Add("ExactMatch", DataTypeEnum.dtBoolean)
+            MatchingFilters.Columns.Add("PropertyName", DataTypeEnum.tString)
+            MatchingFilters.Columns.Add("ExactMatch", DataTypeEnum.tBoolean)
             For CIndex As Integer = 0 To Table.Columns.Count - 1
                 MatchingFilters.Columns.Add(Table.Columns.Column(CIndex).Name, Table.Columns.Column(CIndex).DataType)
             Next
@@ -978,12 +978,12 @@ Public Class Filters
             Else
                 Dim RIndex As Integer
                 m_Table = New Table
-                m_Table.Columns.Add("ID", DataTypeEnum.dtLong)
-                m_Table.Columns.Add("Parent_ID", DataTypeEnum.dtLong)
-                m_Table.Columns.Add("Type", DataTypeEnum.dtInteger)
-                m_Table.Columns.Add("IsRowSelectable", DataTypeEnum.dtBoolean)
-                m_Table.Columns.Add("Key", DataTypeEnum.dtString)
-                m_Table.Columns.Add("Parents", DataTypeEnum.dtString)
+                m_Table.Columns.Add("ID", DataTypeEnum.tLong)
+                m_Table.Columns.Add("Parent_ID", DataTypeEnum.tLong)
+                m_Table.Columns.Add("Type", DataTypeEnum.tInteger)
+                m_Table.Columns.Add("IsRowSelectable", DataTypeEnum.tBoolean)
+                m_Table.Columns.Add("Key", DataTypeEnum.tString)
+                m_Table.Columns.Add("Parents", DataTypeEnum.tString)
 
                 For CIndex As Integer = 0 To Table.Columns.Count - 1
                     Dim col As Column = Table.Columns.Column(CIndex)

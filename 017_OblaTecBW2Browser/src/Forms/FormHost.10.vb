@@ -92,7 +92,7 @@ Namespace Forms
                 If m_Style <> 9 Then Return
                 Dim controls As Control()
                 controls = GetControls()
-                For Each control In controls
+                For Each control As Control In controls
                     If control.Page IsNot Nothing AndAlso control.ParentControl Is Nothing AndAlso IsApplicableControl(control) Then
 
                         If PageControlCount.ContainsKey(control.Page) Then
@@ -181,7 +181,7 @@ Namespace Forms
                         If CreateItem Then
                             If Container.App.Portal.ConfigurationInfo.BusinessObjectInfos.Exists(NewID) Then
                                 Try
-                                    NewItem = Container.BusinessItem.CreateItem(NewID, Nothing, False)
+                                    NewItem = Container.BusinessItem.CreateItem(NewID, CType(Nothing, Database.DBScript), False)
                                     Exit Select
                                 Catch secEx As BW2SecurityException
                                     TraceError(secEx)
@@ -194,7 +194,7 @@ Namespace Forms
                             If BusinessItem IsNot Nothing AndAlso BusinessItem.ID = NewID Then CreateItem = False
                             If CreateItem Then
                                 Try
-                                    NewItem = Container.BusinessItem.OpenItem(NewID, BusinessItem.OpenStyle.Normal, Nothing)
+                                    NewItem = Container.BusinessItem.OpenItem(NewID, BusinessItem.OpenStyle.Normal, boi:=Nothing)
                                 Catch ex As Exception
                                     ' The error is rethrown inside ExecuteAsInteractive on the
                                     ' current item. When there is no current item, the
@@ -208,7 +208,7 @@ Namespace Forms
                         If BusinessItem IsNot Nothing AndAlso BusinessItem.BusinessObject.ID = NewID Then CreateItem = False
                         If CreateItem Then
                             Try
-                                NewItem = Container.BusinessItem.CreateItem(NewID, Nothing, False)
+                                NewItem = Container.BusinessItem.CreateItem(NewID, CType(Nothing, Database.DBScript), False)
                             Catch ex As Exception
                                 BusinessItem?.ExecuteAsInteractive(Of IInteractive)(Sub(i) Throw ex, Me)
                             End Try
@@ -217,7 +217,7 @@ Namespace Forms
                         If BusinessItem IsNot Nothing AndAlso BusinessItem.ID = NewID Then CreateItem = False
                         If CreateItem Then
                             Try
-                                NewItem = Container.BusinessItem.OpenItem(NewID, BusinessItem.OpenStyle.Normal, Nothing)
+                                NewItem = Container.BusinessItem.OpenItem(NewID, BusinessItem.OpenStyle.Normal, boi:=Nothing)
                             Catch ex As Exception
                                 BusinessItem?.ExecuteAsInteractive(Of IInteractive)(Sub(i) Throw ex, Me)
                             End Try
@@ -524,7 +524,7 @@ Namespace Forms
                     ' failure here is ignored.
                     If Container IsNot Nothing AndAlso Container.Host IsNot Nothing AndAlso Container.Host.BusinessItem IsNot Nothing AndAlso Container.Host.BusinessItem.Properties.Exists("Runtime_ValidationRuleSQL") Then
                         If Not NewItem.Properties.Exists("Runtime_ValidationRuleSQL") Then
-                            NewItem.Properties.Add("Runtime_ValidationRuleSQL", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.File, 0)
+                            NewItem.Properties.Add("Runtime_ValidationRuleSQL", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
                         End If
                         NewItem.Properties("Runtime_ValidationRuleSQL").Value = Container.Host.BusinessItem.Properties("Runtime_ValidationRuleSQL").Value
                     End If

@@ -198,9 +198,9 @@ Namespace Forms
             Dim HI As HistoryItem
             HI = m_Items(m_ItemPointer)
             If HI.ToCreate Then
-                BItem = m_Host.BusinessItem.CreateItem(HI.ID, Nothing, False)
+                BItem = m_Host.BusinessItem.CreateItem(HI.ID, CType(Nothing, Database.DBScript), False)
             Else
-                BItem = m_Host.BusinessItem.OpenItem(HI.ID, BusinessItem.OpenStyle.Read, Nothing)
+                BItem = m_Host.BusinessItem.OpenItem(HI.ID, BusinessItem.OpenStyle.OpenReadOnly, boi:=Nothing)
             End If
             If Not BItem Is Nothing Then
                 m_Host.IDSourceControlSetID(BItem)

@@ -33,7 +33,7 @@ Partial Public Class FormHost
     Private m_SplitterMinWidth As Integer = m_DefaultMinSize
     Private m_SplitterMinHeight As Integer = m_DefaultMinSize
 
-    Private m_SplitterAreaPressed As Skin.SplitterArea = Skin.SplitterArea.OutSplitter
+    Private m_SplitterAreaPressed As Skin.SplitterArea = OblaTec.BW2Browser.Skin.SplitterArea.OutSplitter
     Private m_HorizontalSplitterState As SplitterState = SplitterState.Normal
     Private m_HorizontalSplitterPressed As Boolean = False
     Private m_CenterSplitterPressed As Boolean = False
@@ -46,7 +46,7 @@ Partial Public Class FormHost
     Private m_ActiveSplitter As SplitterType = SplitterType.None
 
     Private m_SettingLayout As Boolean = False
-    Private m_LayoutReady As Boolean = True
+    Friend m_LayoutReady As Boolean = True
     Private m_IDSourceType As IDSourceType = IDSourceType.Open
 
 
@@ -67,14 +67,14 @@ Partial Public Class FormHost
     Friend m_ShowOptionalStatusBar As Boolean = True
     Friend m_ShowNavigator As Boolean = True
 
-    Friend m_Current_AllowedHorizontalSplitterFeature As Skin.SplitterFeature = Skin.SplitterFeature.Move
-    Friend m_Current_AllowedVerticalSplitterFeature As Skin.SplitterFeature = Skin.SplitterFeature.Move
-    Friend m_Layout_AllowedHorizontalSplitterFeature As Skin.SplitterFeature = Skin.SplitterFeature.Move
-    Friend m_Layout_AllowedVerticalSplitterFeature As Skin.SplitterFeature = Skin.SplitterFeature.Move
+    Friend m_Current_AllowedHorizontalSplitterFeature As Skin.SplitterFeature = OblaTec.BW2Browser.Skin.SplitterFeature.Move
+    Friend m_Current_AllowedVerticalSplitterFeature As Skin.SplitterFeature = OblaTec.BW2Browser.Skin.SplitterFeature.Move
+    Friend m_Layout_AllowedHorizontalSplitterFeature As Skin.SplitterFeature = OblaTec.BW2Browser.Skin.SplitterFeature.Move
+    Friend m_Layout_AllowedVerticalSplitterFeature As Skin.SplitterFeature = OblaTec.BW2Browser.Skin.SplitterFeature.Move
 
 
-    Private m_FormSize As Size = New Size(400, 300)
-    Private m_FormMinSize As Size = New Size(400, 150)
+    Friend m_FormSize As Size = New Size(400, 300)
+    Friend m_FormMinSize As Size = New Size(400, 150)
 
 
     Friend m_History As History = New History(Me)
@@ -84,7 +84,7 @@ Partial Public Class FormHost
     Private m_ControlNames As Dictionary(Of String, Object) = New Dictionary(Of String, Object)(StringComparer.InvariantCultureIgnoreCase)
 
 
-    Private m_Style As Integer = NavigatorStyle.History
+    Private m_Style As Integer = FormHostStyle.Chain
     Private m_BorderSize As Integer = 0
     Private m_HorizontalSplitterSize As Integer = Skin.ControlSkin.SplitterSize(False)
     Private m_VerticalSplitterSize As Integer = Skin.ControlSkin.SplitterSize(False)
@@ -103,7 +103,10 @@ Partial Public Class FormHost
     ''' </summary>
     Private m_CellStatusBar As Integer = -1
     Private m_setFocusControl As String = ""
+    ' Declared in FormHost.vb (As Boolean); this repeat is left out of the build.
+#If FORMHOST_FIELDS_REPEATED Then
     Private m_raisingEvent = False
+#End If
     Private m_NavigationElements As Hashtable = New Hashtable()
     Private m_SplitterPosSetX As Integer = -1
 
@@ -113,7 +116,7 @@ Partial Public Class FormHost
 
     Friend PageControlCount As Dictionary(Of Page, Integer) = New Dictionary(Of Page, Integer)()
     Friend PageControls As Dictionary(Of Page, Control) = New Dictionary(Of Page, Control)()
-    Private m_AsyncPageControlCount As AsyncGetTableConsumer = New AsyncGetTableConsumer()
+    Private WithEvents m_AsyncPageControlCount As AsyncGetTableConsumer = New AsyncGetTableConsumer()
     Private m_UPC_Tables As Dictionary(Of String, Table) = New Dictionary(Of String, Table)()
 #End Region
 
@@ -157,7 +160,7 @@ Partial Public Class FormHost
 
         m_StatusBar = CType(Application.Controls.CreateInstance("ToolBar", Me), OblaTec.BW2Browser.Controls.ToolBar)
         m_StatusBar.Size = New Size(0, Application.CurrentStyle.Metrics.BarHeight)
-        m_StatusBar.ToolBarItemsLocation = Skin.ToolBarItemsLocation.Left
+        m_StatusBar.ToolBarItemsLocation = OblaTec.BW2Browser.Skin.ToolBarItemsLocation.Left
         ' A forced status bar height and item placement from the skin apply only to the start
         ' item, and the height only when it is positive.
         If BusinessItem IsNot Nothing AndAlso BusinessItem Is Application.StartItem Then
@@ -230,7 +233,7 @@ Partial Public Class FormHost
         m_Navigator.Scrollable = False
         m_Navigator.HideSelection = True
 
-        If m_Style = NavigatorStyle.History Then
+        If m_Style = FormHostStyle.Chain Then
             ' Any failure while setting up the navigator is ignored, and it may then be left
             ' without images.
             Try

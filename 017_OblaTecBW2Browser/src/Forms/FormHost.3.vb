@@ -11,7 +11,7 @@ Imports OblaTec.BW2Browser.BusinessObjects
 Namespace Forms
 Partial Public Class FormHost
     Inherits Control
-    Implements Skin.IScrollable
+    Implements IScrollable
 
 #Region "Layout"
 
@@ -425,9 +425,9 @@ Partial Public Class FormHost
                     businessitemtoopen = Me.Container.BusinessItem
                     If businessitemtoopen Is Nothing Then businessitemtoopen = BusinessItem
                     If Me.History.m_Items(History.m_ItemPointer).ToCreate Then
-                        m_MetaEditItem = businessitemtoopen.CreateItem(m_BusinessItem.BusinessObject.ID, Nothing, False)
+                        m_MetaEditItem = businessitemtoopen.CreateItem(m_BusinessItem.BusinessObject.ID, CType(Nothing, Database.DBScript), False)
                     Else
-                        m_MetaEditItem = businessitemtoopen.OpenItem(m_BusinessItem.ID, BusinessItem.OpenStyle.Edit, Nothing)
+                        m_MetaEditItem = businessitemtoopen.OpenItem(m_BusinessItem.ID, BusinessItem.OpenStyle.OpenForWrite)
                     End If
                     If Not m_MetaEditItem Is Nothing Then
                         m_MetaEditItem.m_MetaParent = Me
@@ -569,7 +569,7 @@ Partial Public Class FormHost
                 EditItem.Properties("ButtonNone").Value = CType(m_ButtonNone, Control).GUID
             End If
             ' This throws InvalidCastException unless EditItem is an EditExtendedFormhostItem.
-            CType(EditItem, Controls.Design.EditExtendedFormhostItem).SetBackEditItem(BusinessItem.m_BackGroundEditItem)
+            CType(EditItem, BW2Browser.Controls.Design.EditExtendedFormhostItem).SetBackEditItem(BusinessItem.m_BackGroundEditItem)
             ' These come from the m_Layout_ feature fields, not the m_Current_ fields used for
             ' sizing.
             EditItem.Properties("AllowVerticalSplitterMinimize").Value = ((m_Layout_AllowedVerticalSplitterFeature And SplitterFeature.Minimize) = SplitterFeature.Minimize)

@@ -107,26 +107,26 @@ Namespace Forms
                     ' The current features then follow the layout ones, and the splitter is
                     ' redrawn to show the change.
                     If NewValue Then
-                        Me.m_Layout_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature Or Skin.SplitterFeature.Minimize
+                        Me.m_Layout_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature Or OblaTec.BW2Browser.Skin.SplitterFeature.Minimize
                     Else
-                        Me.m_Layout_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature And Not Skin.SplitterFeature.Minimize
+                        Me.m_Layout_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature And Not OblaTec.BW2Browser.Skin.SplitterFeature.Minimize
                     End If
                     Me.m_Current_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature
                     Me.m_VerticalSplitter.Refresh()
                 Case "AllowHorizontalSplitterMinimize"
                     If NewValue Then
-                        Me.m_Layout_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature Or Skin.SplitterFeature.Minimize
+                        Me.m_Layout_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature Or OblaTec.BW2Browser.Skin.SplitterFeature.Minimize
                     Else
-                        Me.m_Layout_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature And Not Skin.SplitterFeature.Minimize
+                        Me.m_Layout_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature And Not OblaTec.BW2Browser.Skin.SplitterFeature.Minimize
                     End If
                     Me.m_Current_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature
                     Me.m_HorizontalSplitter.Refresh()
 
                 Case "AllowVerticalSplitterMaximize"
                     If NewValue Then
-                        Me.m_Layout_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature Or Skin.SplitterFeature.Maximize
+                        Me.m_Layout_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature Or OblaTec.BW2Browser.Skin.SplitterFeature.Maximize
                     Else
-                        Me.m_Layout_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature And Not Skin.SplitterFeature.Maximize
+                        Me.m_Layout_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature And Not OblaTec.BW2Browser.Skin.SplitterFeature.Maximize
                     End If
                     Me.m_Current_AllowedVerticalSplitterFeature = Me.m_Layout_AllowedVerticalSplitterFeature
                     Me.m_VerticalSplitter.Refresh()
@@ -134,9 +134,9 @@ Namespace Forms
 
                 Case "AllowHorizontalSplitterMaximize"
                     If NewValue Then
-                        Me.m_Layout_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature Or Skin.SplitterFeature.Maximize
+                        Me.m_Layout_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature Or OblaTec.BW2Browser.Skin.SplitterFeature.Maximize
                     Else
-                        Me.m_Layout_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature And Not Skin.SplitterFeature.Maximize
+                        Me.m_Layout_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature And Not OblaTec.BW2Browser.Skin.SplitterFeature.Maximize
                     End If
                     Me.m_Current_AllowedHorizontalSplitterFeature = Me.m_Layout_AllowedHorizontalSplitterFeature
                     Me.m_HorizontalSplitter.Refresh()
@@ -176,7 +176,7 @@ Namespace Forms
                     Dim oPage As Page = CType(m_SelectedControl, Page)
                     Dim a As Integer
                     For a = 0 To oPage.ControlCount - 1
-                        oPage.Item(a).EditPropertyChanged(EditItem, sender.Name, sender.Value)
+                        oPage.Control(a).EditPropertyChanged(EditItem, sender.Name, sender.Value)
                     Next
                 ElseIf TypeOf m_SelectedControl Is Control Then
 
@@ -312,11 +312,11 @@ Namespace Forms
             Writer.Write(Me.m_ShowNavigator)
 
             ' The four splitter flags come from the layout features, not the current ones.
-            Writer.Write((Me.m_Layout_AllowedVerticalSplitterFeature And Skin.SplitterFeature.Minimize) = Skin.SplitterFeature.Minimize)
-            Writer.Write((Me.m_Layout_AllowedHorizontalSplitterFeature And Skin.SplitterFeature.Minimize) = Skin.SplitterFeature.Minimize)
+            Writer.Write((Me.m_Layout_AllowedVerticalSplitterFeature And OblaTec.BW2Browser.Skin.SplitterFeature.Minimize) = OblaTec.BW2Browser.Skin.SplitterFeature.Minimize)
+            Writer.Write((Me.m_Layout_AllowedHorizontalSplitterFeature And OblaTec.BW2Browser.Skin.SplitterFeature.Minimize) = OblaTec.BW2Browser.Skin.SplitterFeature.Minimize)
 
-            Writer.Write((Me.m_Layout_AllowedVerticalSplitterFeature And Skin.SplitterFeature.Maximize) = Skin.SplitterFeature.Maximize)
-            Writer.Write((Me.m_Layout_AllowedHorizontalSplitterFeature And Skin.SplitterFeature.Maximize) = Skin.SplitterFeature.Maximize)
+            Writer.Write((Me.m_Layout_AllowedVerticalSplitterFeature And OblaTec.BW2Browser.Skin.SplitterFeature.Maximize) = OblaTec.BW2Browser.Skin.SplitterFeature.Maximize)
+            Writer.Write((Me.m_Layout_AllowedHorizontalSplitterFeature And OblaTec.BW2Browser.Skin.SplitterFeature.Maximize) = OblaTec.BW2Browser.Skin.SplitterFeature.Maximize)
 
         End Sub
 

@@ -413,10 +413,10 @@ Namespace Forms
                         If Not nextContainer Is Nothing Then
                             If nextContainer.ControlCount > 0 Then
                                 For IDX = 0 To nextContainer.ControlCount - 1
-                                    If nextContainer.Item(IDX).FocusEnabled AndAlso _
-                                        nextContainer.Item(IDX).TabStop AndAlso _
-                                        nextContainer.Item(IDX).TabIndex < TabIndex Then
-                                        Control2set = nextContainer.Item(IDX)
+                                    If nextContainer.Control(IDX).FocusEnabled AndAlso _
+                                        nextContainer.Control(IDX).TabStop AndAlso _
+                                        nextContainer.Control(IDX).TabIndex < TabIndex Then
+                                        Control2set = nextContainer.Control(IDX)
                                         TabIndex = Control2set.TabIndex
                                     End If
                                 Next
@@ -437,10 +437,10 @@ Namespace Forms
                             Dim IDX As Integer
                             Dim TabIndex As Integer = Integer.MaxValue
                             For IDX = 0 To nextContainer.ControlCount - 1
-                                If nextContainer.Item(IDX).FocusEnabled AndAlso _
-                                    nextContainer.Item(IDX).TabStop AndAlso _
-                                    nextContainer.Item(IDX).TabIndex < TabIndex Then
-                                    Control2set = nextContainer.Item(IDX)
+                                If nextContainer.Control(IDX).FocusEnabled AndAlso _
+                                    nextContainer.Control(IDX).TabStop AndAlso _
+                                    nextContainer.Control(IDX).TabIndex < TabIndex Then
+                                    Control2set = nextContainer.Control(IDX)
                                     TabIndex = Control2set.TabIndex
                                 End If
                             Next
@@ -448,9 +448,9 @@ Namespace Forms
                             ' TabIndex picks its own first control.
                             If Control2set Is Nothing Then
                                 For IDX = 0 To nextContainer.ControlCount - 1
-                                    If TypeOf nextContainer.Item(IDX) Is FormHost AndAlso _
-                                        nextContainer.Item(IDX).TabIndex < TabIndex Then
-                                        Control2set = nextContainer.Item(IDX)
+                                    If TypeOf nextContainer.Control(IDX) Is FormHost AndAlso _
+                                        nextContainer.Control(IDX).TabIndex < TabIndex Then
+                                        Control2set = nextContainer.Control(IDX)
                                         TabIndex = Control2set.TabIndex
                                     End If
                                 Next
@@ -679,12 +679,12 @@ Namespace Forms
                     Select Case KeyCode
                         Case Keys.Up
                             If TypeOf SelectedControl Is Control Then
-                                EditLayoutBusinessItem.ToGroupUpper(Control.m_SmallControlDistance)
+                                EditLayoutBusinessItem.ToGroupUpper(Forms.Control.m_SmallControlDistance)
                             End If
 
                         Case Keys.Down
                             If TypeOf SelectedControl Is Control Then
-                                EditLayoutBusinessItem.ToGroupUpper(Control.m_LargeControlDistance)
+                                EditLayoutBusinessItem.ToGroupUpper(Forms.Control.m_LargeControlDistance)
                             End If
                         Case Keys.Delete
                             Delete()
@@ -701,7 +701,7 @@ Namespace Forms
         Protected Overrides Function OnKeyUp(ByVal KeyCode As Integer, ByVal ControlPressed As Boolean, ByVal ShiftPressed As Boolean, ByVal AltPressed As Boolean) As Boolean
 
             If KeyCode = Keys.Enter AndAlso Not m_ButtonOK Is Nothing Then
-                CType(m_ButtonOK, Button).DoClick()
+                CType(m_ButtonOK, BW2Browser.Controls.Button).DoClick()
                 Return True
 
             ElseIf KeyCode = Keys.Escape AndAlso Not m_ButtonCancel Is Nothing Then
@@ -820,13 +820,13 @@ Namespace Forms
             m_ScrollV_Change()
         End Sub
 
-        Public ReadOnly Property ScrollV As Controls.ScrollBar Implements IScrollable.ScrollV
+        Public ReadOnly Property ScrollV As BW2Browser.Controls.ScrollBar Implements IScrollable.ScrollV
             Get
                 Return m_ScrollV
             End Get
         End Property
 
-        Public ReadOnly Property ScrollH As Controls.ScrollBar Implements IScrollable.ScrollH
+        Public ReadOnly Property ScrollH As BW2Browser.Controls.ScrollBar Implements IScrollable.ScrollH
             Get
                 ' This host never scrolls horizontally.
                 Return Nothing

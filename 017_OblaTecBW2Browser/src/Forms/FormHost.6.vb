@@ -784,7 +784,7 @@ Partial Public Class FormHost
                                     Try
 
                                         For i = 0 To p.ControlCount - 1
-                                            p.Item(i).Paint(Graph)
+                                            p.Control(i).Paint(Graph)
                                         Next
                                     Finally
                                         If Graph IsNot Nothing Then
@@ -816,13 +816,13 @@ Partial Public Class FormHost
                                 Graph = m_MultiSelectContainer.CreateGraphics
                                 If Not Graph Is Nothing Then
                                     For i = 0 To p.ControlCount - 1
-                                        p.Item(i).Paint(Graph)
+                                        p.Control(i).Paint(Graph)
                                     Next
                                     Graph.Dispose()
                                 End If
                                 FocusControl = m_MultiSelectContainer.Host
                             End If
-                            Dim bwedit As OblaTec.BW2Browser.Controls.Design.IEditable = TryCast(m_SelectedControl, Controls.Design.IEditable)
+                            Dim bwedit As OblaTec.BW2Browser.Controls.Design.IEditable = TryCast(m_SelectedControl, BW2Browser.Controls.Design.IEditable)
                             ' m_SelectedControl is already set when this throws for a selection
                             ' that does not implement IEditable.
                             If bwedit Is Nothing Then
@@ -891,7 +891,7 @@ Partial Public Class FormHost
                 Dim i As Integer
                 Dim p As Page = CType(m_SelectedControl, Page)
                 For i = 0 To p.ControlCount - 1
-                    m_MultiSelectContainer.Remove(p.Item(i))
+                    m_MultiSelectContainer.Remove(p.Control(i))
                 Next
                 delContainer = m_MultiSelectContainer
             End If

@@ -98,7 +98,7 @@ Namespace Forms
                                 Dim j As Integer
                                 ct.m_Pages(i).SetNewGUID()
                                 For j = 0 To ct.m_Pages(i).ControlCount - 1
-                                    ct.m_Pages(i).Item(j).SetNewGUID()
+                                    ct.m_Pages(i).Control(j).SetNewGUID()
 
                                 Next
 
@@ -131,26 +131,26 @@ Namespace Forms
 
                     newpage.SetLayoutStream(t, ctr)
                     For i = 0 To newpage.ControlCount - 1
-                        If newpage.Item(i).Position.X < f_left Then
-                            f_left = newpage.Item(i).Position.X
+                        If newpage.Control(i).Position.X < f_left Then
+                            f_left = newpage.Control(i).Position.X
                         End If
-                        If newpage.Item(i).Position.Y < f_top Then
-                            f_top = newpage.Item(i).Position.Y
+                        If newpage.Control(i).Position.Y < f_top Then
+                            f_top = newpage.Control(i).Position.Y
                         End If
                     Next
                     For i = 0 To newpage.ControlCount - 1
                         If m_WasCopied Then
-                            newpage.Item(i).SetNewGUID()
+                            newpage.Control(i).SetNewGUID()
                         End If
                         ' Shifts the group so its top-left-most control lands on the container's
                         ' inner top-left corner and keeps relative spacing. Example: controls at
                         ' (120,40) and (200,90) with LeftBorder 5 and UpperBorder 20 give f_left
                         ' 120 and f_top 40, so they move to (5,20) and (85,70).
-                        newpage.Item(i).Position = New Point(newpage.Item(i).Position.X - f_left + ctr.LeftBorder, newpage.Item(i).Position.Y - f_top + ctr.UpperBorder)
+                        newpage.Control(i).Position = New Point(newpage.Control(i).Position.X - f_left + ctr.LeftBorder, newpage.Control(i).Position.Y - f_top + ctr.UpperBorder)
 
-                        newpage.Item(i).processvisibility()
+                        newpage.Control(i).processvisibility()
 
-                        ctr.Add(newpage.Item(i))
+                        ctr.Add(newpage.Control(i))
 
                     Next
 
@@ -162,7 +162,7 @@ Namespace Forms
                     m_SelectedControl = newpage
                     g = ctr.CreateGraphics()
                     For i = 0 To newpage.ControlCount - 1
-                        newpage.Item(i).Paint(g)
+                        newpage.Control(i).Paint(g)
                     Next
 
                     g.Dispose()
@@ -309,7 +309,10 @@ Namespace Forms
 
             End Set
         End Property
+        ' Declared in FormHost.vb; this repeat is left out of the build.
+#If FORMHOST_FIELDS_REPEATED Then
         Private m_raisingEvent As Boolean
+#End If
         Public Overridable Property CurrentCaption() As String
             Get
                 ' A stored caption takes priority. While none is stored, the caption is looked up
@@ -553,7 +556,7 @@ Namespace Forms
                             ValidEntries = ValidEntries + 1
                         Next
                     ElseIf ValidSubEntries = 1 Then
-                        If c.m_DefaultExpanded = Container.ExpandType.Always Then
+                        If c.m_DefaultExpanded = Forms.Container.ExpandType.Always Then
                             ValidEntries = ValidEntries - 1
                             m_Navigator.Nodes.Remove(scn)
                         End If

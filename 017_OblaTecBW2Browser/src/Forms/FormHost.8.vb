@@ -702,7 +702,16 @@ Namespace Forms
         ''' <summary>
         ''' Which splitter features are allowed. Note: changing this value in runtime will result to an unspecified state.
         ''' </summary>
-        Public WriteOnly Property AllowedSplitterFeature(ByVal direction As SplitterDirection) As SplitterFeature
+        Public Property AllowedSplitterFeature(ByVal direction As SplitterDirection) As SplitterFeature
+            Get
+                ' Horizontal is tested first, so a value with both flags set gets the horizontal
+                ' feature. A value with neither flag returns the type's default.
+                If (direction And SplitterDirection.Horizontal) = SplitterDirection.Horizontal Then
+                    Return m_Current_AllowedHorizontalSplitterFeature
+                ElseIf (direction And SplitterDirection.Vertical) = SplitterDirection.Vertical Then
+                    Return m_Current_AllowedVerticalSplitterFeature
+                End If
+            End Get
             Set(ByVal value As SplitterFeature)
                 ' Because of ElseIf, a direction carrying both flags sets only the horizontal
                 ' features. Set each direction in its own call.

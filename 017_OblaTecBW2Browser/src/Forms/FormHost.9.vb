@@ -16,9 +16,9 @@ Partial Public Class FormHost
     ''' swallowed, not passed on.
     ''' </summary>
     Friend Function GetContainer(ByVal Index As Integer) As ControlContainer
-        If m_style <> mStyle.Content Then
+        If m_style <> FormHostStyle.Chain Then
             Try
-                Return m_Containers.Item(Index)
+                Return m_Containers(Index)
             Catch
                 Return Nothing
             End Try
@@ -34,6 +34,9 @@ Partial Public Class FormHost
 
 #Region "Properties"
 
+    ' The getter is joined to the setter in FormHost.8.vb (one property); this read-only piece is
+    ' left out of the build.
+#If FORMHOST_FIELDS_REPEATED Then
     Public ReadOnly Property AllowedSplitterFeature(ByVal splitterDirection As Skin.SplitterDirection) As Skin.SplitterFeature
         Get
             ' Horizontal is tested first, so a value with both flags set gets the horizontal
@@ -45,6 +48,7 @@ Partial Public Class FormHost
             End If
         End Get
     End Property
+#End If
 
     Public Property SplitterDockRight As Boolean
         Get
@@ -196,31 +200,31 @@ Partial Public Class FormHost
 
     Public Sub AddHistoryEntry(ByVal Key As String, ByVal Text As String, Optional ByVal PictureName As String = "msgbox1", Optional ByVal OpenItemID As Int64 = 0, Optional ByVal TooltipText As String = "", Optional ByVal HideOnClick As Boolean = False, Optional ByVal AutoHideAfter As Integer = 0, Optional ByVal OwnerItemID As Int64 = 0)
         ' When Application is Nothing the entry is silently not added.
-        Application?.Invoke(Sub() m_History.Add(Key, Text, PictureName, OpenItemID, TooltipText, HideOnClick, AutoHideAfter, OwnerItemID), Nothing)
+        Application?.Invoke(Sub() m_ActionHistoryBar.AddHistoryEntry(Key, Text, PictureName, OpenItemID, TooltipText, HideOnClick, AutoHideAfter, OwnerItemID), Nothing)
     End Sub
 
     Public Sub AddHistoryEntry(ByVal Key As String, ByVal Text As Nortavex.LocalizableMessage, Optional ByVal PictureName As String = "msgbox1", Optional ByVal OpenItemID As Int64 = 0, Optional ByVal TooltipText As String = "", Optional ByVal HideOnClick As Boolean = False, Optional ByVal AutoHideAfter As Integer = 0, Optional ByVal OwnerItemID As Int64 = 0)
-        Application?.Invoke(Sub() m_History.Add(Key, Text, PictureName, OpenItemID, TooltipText, HideOnClick, AutoHideAfter, OwnerItemID), Nothing)
+        Application?.Invoke(Sub() m_ActionHistoryBar.AddHistoryEntry(Key, LocalizableMessageTranslator.Translate(Text), PictureName, OpenItemID, TooltipText, HideOnClick, AutoHideAfter, OwnerItemID), Nothing)
     End Sub
 
     Public Sub RemoveHistoryEntry(ByVal key As String)
-        Application?.Invoke(Sub() m_History.Remove(key), Nothing)
+        Application?.Invoke(Sub() m_ActionHistoryBar.RemoveHistoryEntry(key), Nothing)
     End Sub
 
     Public Function HasHistoryEntry(ByVal key As String) As Boolean
         Dim res As Boolean = False
         ' res is read right after Invoke, so it is only set if Invoke runs the delegate before
         ' returning. When Application is Nothing the result is always False.
-        Application?.Invoke(Sub() res = m_History.Has(key), Nothing)
+        Application?.Invoke(Sub() res = m_ActionHistoryBar.HasHistoryEntry(key), Nothing)
         Return res
     End Function
 
     Public Sub SetHistoryEntryToolTipText(ByVal key As String, ByVal text As String)
-        Application?.Invoke(Sub() m_History.SetToolTipText(key, text), Nothing)
+        Application?.Invoke(Sub() m_ActionHistoryBar.SetHistoryEntryToolTipText(key, text), Nothing)
     End Sub
 
     Public Sub SetHistoryEntryCurrentText(ByVal key As String, ByVal text As String)
-        Application?.Invoke(Sub() m_History.SetCurrentText(key, text), Nothing)
+        Application?.Invoke(Sub() m_ActionHistoryBar.SetHistoryEntryCurrentText(key, text), Nothing)
     End Sub
 
     Public ReadOnly Property History As History
@@ -376,7 +380,7 @@ Partial Public Class FormHost
             If Me.Disposed Then Exit Sub
             ' Only the Content style splits the outer area. Other styles give the inner control
             ' the whole client size.
-            If m_style <> mStyle.Content Then
+            If m_style <> FormHostStyle.Chain Then
                 m_Inner.Size = m_Outer.ClientSize
             Else
                 If m_Preview IsNot Nothing Then

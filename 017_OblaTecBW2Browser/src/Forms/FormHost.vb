@@ -29,10 +29,10 @@ Namespace Forms
         ''' Assigning a WithEvents field detaches the Handles methods from the old object and
         ''' attaches them to the new one. Assigning Nothing stops the events.
         ''' </summary>
-        Friend WithEvents m_ScrollV As Controls.ScrollBar
-        Friend WithEvents m_Toolbar As Controls.ToolBar
-        Friend WithEvents m_StartBar As Controls.StartBar
-        Friend WithEvents m_StatusBar As Controls.ToolBar
+        Friend WithEvents m_ScrollV As BW2Browser.Controls.ScrollBar
+        Friend WithEvents m_Toolbar As BW2Browser.Controls.ToolBar
+        Friend WithEvents m_StartBar As BW2Browser.Controls.StartBar
+        Friend WithEvents m_StatusBar As BW2Browser.Controls.ToolBar
 
         Friend WithEvents m_ActionHistoryBar As ActionHistoryBar
         Friend m_ActionHistoryBarVisible As Boolean
@@ -135,7 +135,10 @@ Namespace Forms
         Private m_MouseDownOffsetX As Integer
         Private m_raisingEvent As Boolean
 
+        ' Declared in FormHost.2.vb (with its instance); this repeat is left out of the build.
+#If FORMHOST_FIELDS_REPEATED Then
         Private WithEvents m_AsyncPageControlCount As AsyncGetTableConsumer
+#End If
 
     End Class
 End Namespace

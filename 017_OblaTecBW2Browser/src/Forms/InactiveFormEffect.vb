@@ -122,7 +122,7 @@ Namespace Forms
 					'          clicked on the form.  Here we want to return focus back to the form.
 					m_Form.Focus()
 
-					Dim childCtrl As Control = Nothing
+					Dim childCtrl As System.Windows.Forms.Control = Nothing
 
 					Dim message As Integer
 					Dim wParam As IntPtr
@@ -163,7 +163,7 @@ Namespace Forms
 						End If
 					Else
 						' click on a title bar or border
-						childCtrl = CType(m_Form, Control)
+						childCtrl = CType(m_Form, System.Windows.Forms.Control)
 						message = NativeMethods.WM_NCLBUTTONDOWN
 						' The hit-test code lets the form treat the press as a caption, border or
 						' button action.
@@ -186,10 +186,10 @@ Namespace Forms
 		''' <param name="count">The count.</param>
 		''' <param name="mousePosition">The mouse position.</param>
 		''' -----------------------------------------------------------------------------
-		Private Function GetControl(ByVal containers As Containers, ByVal count As Integer, ByVal mousePosition As Point) As Control
+		Private Function GetControl(ByVal containers As Containers, ByVal count As Integer, ByVal mousePosition As Point) As System.Windows.Forms.Control
 			' Returns the first container Box whose bounds hold the point. Returns Nothing when
 			' none match or count is 0.
-			Dim found As Control = Nothing
+			Dim found As System.Windows.Forms.Control = Nothing
 			For i As Integer = 0 To count - 1
 				If containers.Item(i).Box.Bounds.Contains(mousePosition) Then
 					found = containers.Item(i).Box
@@ -207,10 +207,10 @@ Namespace Forms
 		''' <param name="mousePos">The mouse position.</param>
 		''' <param name="foundControl">The found control.</param>
 		''' -----------------------------------------------------------------------------
-		Private Function GetControl(ByVal ctrl As Control, ByVal mousePos As Point, ByVal foundControl As Control) As Control
+		Private Function GetControl(ByVal ctrl As System.Windows.Forms.Control, ByVal mousePos As Point, ByVal foundControl As System.Windows.Forms.Control) As System.Windows.Forms.Control
 			' Recurses while ctrl holds the point. Later children override earlier ones, and
 			' foundControl is kept when nothing deeper matches.
-			Dim found As Control = Nothing
+			Dim found As System.Windows.Forms.Control = Nothing
 
 			If ctrl.Bounds.Contains(mousePos) AndAlso ctrl.Controls.Count = 0 Then
 				found = ctrl
@@ -221,7 +221,7 @@ Namespace Forms
 			For i As Integer = 0 To ctrl.Controls.Count - 1
 				If ctrl.Bounds.Contains(mousePos) Then
 					found = ctrl
-					Dim subCtrl As Control = GetControl(ctrl.Controls(i), mousePos, found)
+					Dim subCtrl As System.Windows.Forms.Control = GetControl(ctrl.Controls(i), mousePos, found)
 					If subCtrl IsNot Nothing Then found = subCtrl
 				End If
 			Next

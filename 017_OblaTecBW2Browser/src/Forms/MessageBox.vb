@@ -144,7 +144,7 @@ Namespace Forms
         ''' Runs the resize layout first, so m_PicContainer has the button height before it is used
         ''' below.
         ''' </summary>
-        Public Overridable Sub InitInfoBox()
+        Public Overridable Sub InitInfoBox() Implements IMessageBox.InitInfoBox
             MessageBox_Resize(Me, New EventArgs)
 
             Dim Size As SizeF
@@ -176,8 +176,8 @@ Namespace Forms
             On Error Resume Next
 
             ' Hides the application's popup menu so it does not stay over the dialog.
-            If Portal.m_Menu IsNot Nothing Then
-                Portal.m_Menu.Hide()
+            If BW2Browser.Application.m_Menu IsNot Nothing Then
+                BW2Browser.Application.m_Menu.Hide()
             End If
 
             Me.BringToFront()

@@ -783,7 +783,7 @@ Partial Public Class PopupBannerForm
                 FadeOutAndClose()
                 MustClose = True
 
-                Dim i = m_boi.Portal.OpenItem(m_itemID, BusinessItem.OpenStyle.None, m_boi)
+                Dim i = m_boi.Portal.OpenItem(m_itemID, BusinessItem.OpenStyle.Normal, m_boi)
                 i.InvokeDefaultAction()
                 AddHandler i.Closed, AddressOf ItemClosed
                 If Not i.Visible Then i.Close()

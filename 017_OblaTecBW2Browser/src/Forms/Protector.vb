@@ -80,14 +80,14 @@ Friend Class Protector
                     ' Only containers raise this event. The host may change "ProtectionLevel", and
                     ' the value read back replaces the computed one.
                     Dim E As New ControlEventArg("CheckContainerVisibility", Nothing)
-                    E.Item("ProtectionLevel")=MinProtectionLevel
+                    E.Argument("ProtectionLevel")=MinProtectionLevel
                     If TypeOf m_Container Is Container Then
-                        E.Item("ContainerName")=CType(m_Container, Container).Name
+                        E.Argument("ContainerName")=CType(m_Container, Container).Name
                     Else
-                        E.Item("ContainerName")=""
+                        E.Argument("ContainerName")=""
                     End If
                     m_Container.RaisePreLayoutControlEvent(m_Container.Host, E)
-                    MinProtectionLevel = CType(E.Item("ProtectionLevel"), RoleProtector.ProtectionLevel)
+                    MinProtectionLevel = CType(E.Argument("ProtectionLevel"), RoleProtector.ProtectionLevel)
                 End If
                 SetProtectionLevel(MinProtectionLevel)
             End If
@@ -221,9 +221,9 @@ Friend Class Protector
         Friend Function GetTable() As Tools.Table
             dim Table As New Tools.Table
             ' These column names must match the ones SetTable reads.
-            Table.Columns.Add("Role_Guid", Global.OblaTec.BW2Global.DataTypeEnum.dtLinkguid)
-            Table.Columns.Add("Access", Global.OblaTec.BW2Global.DataTypeEnum.dtByte)
-            Table.Columns.Add("SQLStatement", Global.OblaTec.BW2Global.DataTypeEnum.dtBlob)
+            Table.Columns.Add("Role_Guid", Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID)
+            Table.Columns.Add("Access", Global.OblaTec.BW2Global.DataTypeEnum.tByte)
+            Table.Columns.Add("SQLStatement", Global.OblaTec.BW2Global.DataTypeEnum.tByteArray)
             Table.Rows.Add(m_Count)
             dim i As integer
             For i = 0 To m_Count - 1

@@ -7,30 +7,30 @@ Public Class SplitterStateChanging
     Inherits OblaTec.BW2Browser.Forms.ControlEventArg
 
 #Region "Constructor"
-    Public Sub New(ByVal isVerticalSplitter As Boolean, ByVal position As Integer, ByVal state As OblaTec.BW2Browser.Controls.SplitterState)
+    Public Sub New(ByVal isVerticalSplitter As Boolean, ByVal position As Integer, ByVal state As SplitterState)
         ' The event name encodes the orientation.
         MyBase.New(IIf(isVerticalSplitter, "VerticalSplitter", "HorizontalSplitter").ToString, Nothing)
-        Me.Item("Position") = position
-        Me.Item("State") = state
+        Me.Argument("Position") = position
+        Me.Argument("State") = state
     End Sub
 #End Region
 
 
     Public Property Position() As OblaTec.BW2Browser.Tools.Table
         Get
-            Return Me.Item("Position")
+            Return Me.Argument("Position")
         End Get
         Set(ByVal Value As OblaTec.BW2Browser.Tools.Table)
-            Me.Item("Position") = Value
+            Me.Argument("Position") = Value
         End Set
     End Property
 
     Public Property State() As OblaTec.BW2Browser.Tools.Table
         Get
-            Return Me.Item("State")
+            Return Me.Argument("State")
         End Get
         Set(ByVal Value As OblaTec.BW2Browser.Tools.Table)
-            Me.Item("State") = Value
+            Me.Argument("State") = Value
         End Set
     End Property
 End Class

@@ -135,11 +135,11 @@ Namespace Forms
 			End Set
 		End Property
 
-		Public Property FontStyleActive() As Drawing.FontStyle
+		Public Property FontStyleActive() As System.Drawing.FontStyle
 			Get
 				Return m_FontStyleActive
 			End Get
-			Set(value As Drawing.FontStyle)
+			Set(value As System.Drawing.FontStyle)
 				m_FontStyleActive = value
 				Me.Portal.RaiseDesignStyleChanged()
 			End Set

@@ -184,7 +184,7 @@ Namespace Forms
                 m.CurrentCaption = caption
             End If
         End Sub
-        Public Sub Add(ByVal caption As String, ByVal description As String, ByVal data As String, Optional ByVal group As String = "")
+        Public Sub Add(ByVal caption As String, Optional ByVal description As String = "", Optional ByVal data As String = "", Optional ByVal group As String = "")
             Dim MI = m_MenuItem
 
             ' An unknown group falls back to the root menu without error.

@@ -507,10 +507,10 @@ Public Class WindowsForm
                     ' mouse leaves the frame.
                     HookMouseEvent()
                 End If
-            ElseIf tb.Visible AndAlso (tb.State And Not TitleBarButtonState.Active) <> CType(0, TitleBarButtonState) Then
+            ElseIf tb.Visible AndAlso (tb.State And Not TitleBarButtonState.Normal) <> CType(0, TitleBarButtonState) Then
                 ' The mouse is not over a button.
                 If TopMost AndAlso tb.Key = TitleBarButtonKey.Pin Then
-                    tb.State = TitleBarButtonState.Checked Or TitleBarButtonState.Active
+                    tb.State = TitleBarButtonState.Checked Or TitleBarButtonState.Normal
 
                     draw = True
                 Else
@@ -997,7 +997,7 @@ Public Class WindowsForm
 
         For Each tb As TitleBarButton In m_TitleBarButtons
 
-            If (tb.State And Not TitleBarButtonState.Active) <> CType(0, TitleBarButtonState) Then
+            If (tb.State And Not TitleBarButtonState.Normal) <> CType(0, TitleBarButtonState) Then
                 tb.State = TitleBarButtonState.Normal
                 If TopMost AndAlso tb.Key = TitleBarButtonKey.Pin Then
                     tb.State = tb.State Or TitleBarButtonState.Checked

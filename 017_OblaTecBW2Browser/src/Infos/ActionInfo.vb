@@ -56,6 +56,8 @@ Namespace Infos
 
       Ribbon = 8
 
+      All = SingleSelect Or MultipleSelect Or ContextMenu Or Ribbon
+
     End Enum
 
     Public Enum GroupStructureType As Byte

@@ -272,7 +272,7 @@ Namespace Infos
 		''' <summary>
 		''' Returns Nothing for an empty or unknown key instead of throwing.
 		''' </summary>
-		Public ReadOnly Property Item(ByVal Key As String) As ActionInfo
+		Default Public ReadOnly Property Item(ByVal Key As String) As ActionInfo
 			Get
 				If String.IsNullOrEmpty(Key) Then
 					Return Nothing
@@ -288,7 +288,7 @@ Namespace Infos
 			End Get
 		End Property
 
-		Public ReadOnly Property Item(ByVal Index As Integer) As ActionInfo
+		Default Public ReadOnly Property Item(ByVal Index As Integer) As ActionInfo
 			Get
 				' Unlike the key lookup, a bad index throws.
 				If Index < 0 OrElse Index > m_Items.GetUpperBound(0) Then

@@ -51,7 +51,7 @@ Partial Public Class BusinessObjectGroupInfo
 		<Diagnostics.DebuggerStepThrough()> Get
 			' Falls back to Code when no translation exists for the caption key.
 			Dim tcc As String = Portal.Translation.GetFieldCurrentCaption("BusinessObjectGroup_" & m_GUID, m_BusinessSolutionGUID)
-			If tcc = Tools.TranslationCache.NO_TRANSLATION_FOUND Then
+			If tcc = BW2Browser.TranslationCache.NO_TRANSLATION_FOUND Then
 				Return Code
 			Else
 				Return tcc

@@ -6,7 +6,7 @@ Imports OblaTec.BW2Browser.BusinessObjects
 Namespace Infos
 Public Class BusinessObjectInfo
     Inherits StreamBasedInfo
-    Implements OblaTec.BW2Browser.Tools.IBrowseable
+    Implements IBrowseable
     Implements OblaTec.BW2Browser.Forms.IntelliSensePropertyProvider
     Implements System.IComparable
 
@@ -32,7 +32,7 @@ Public Class BusinessObjectInfo
     ''' <summary>
     ''' Implemented privately so LoadBrowseLayout itself can stay Friend.
     ''' </summary>
-    Private Function LoadBrowseLayoutInterface() As Byte() Implements OblaTec.BW2Browser.Tools.IBrowseable.LoadBrowseLayout
+    Private Function LoadBrowseLayoutInterface() As Byte() Implements IBrowseable.LoadBrowseLayout
         Return LoadBrowseLayout()
     End Function
 
@@ -111,6 +111,8 @@ Public Class BusinessObjectInfo
     Public Enum ObjectType As Byte
         Overview
         Databound
+        ''' <summary>A dialog: its items are shown and filled in but never stored.</summary>
+        Dialog
     End Enum
 
     Public Enum ItemLockMethod As Byte
@@ -161,7 +163,7 @@ Public Class BusinessObjectInfo
         Return GUID
     End Function
 
-    Public ReadOnly Property Code() As String Implements OblaTec.BW2Browser.Tools.IBrowseable.Code
+    Public ReadOnly Property Code() As String Implements IBrowseable.Code
         <DebuggerStepThrough()> Get
             Return m_Code
         End Get
@@ -192,25 +194,25 @@ Public Class BusinessObjectInfo
         End Get
     End Property
 
-    Public Overrides ReadOnly Property ID() As Long Implements OblaTec.BW2Browser.Tools.IBrowseable.ID
+    Public Overrides ReadOnly Property ID() As Long Implements IBrowseable.ID
         <DebuggerStepThrough()> Get
             Return MyBase.ID
         End Get
     End Property
 
-    Public Overrides ReadOnly Property GUID() As String Implements OblaTec.BW2Browser.Tools.IBrowseable.GUID
+    Public Overrides ReadOnly Property GUID() As String Implements IBrowseable.GUID
         <DebuggerStepThrough()> Get
             Return MyBase.GUID
         End Get
     End Property
 
-    Public Shadows ReadOnly Property BusinessSolutionGUID() As String Implements OblaTec.BW2Browser.Tools.IBrowseable.BusinessSolutionGUID
+    Public Shadows ReadOnly Property BusinessSolutionGUID() As String Implements IBrowseable.BusinessSolutionGUID
         <DebuggerStepThrough()> Get
             Return MyBase.BusinessSolutionGUID
         End Get
     End Property
 
-    Public ReadOnly Property Tables() As String Implements OblaTec.BW2Browser.Tools.IBrowseable.Tables
+    Public ReadOnly Property Tables() As String Implements IBrowseable.Tables
         <DebuggerStepThrough()> Get
             Return m_ItemTables
         End Get
@@ -672,7 +674,7 @@ Public Class BusinessObjectInfo
     ''' Portal.Cache for that user instead of this object's compiled formats.
     ''' </summary>
     Friend Function TranslateCache(ByRef CI As Cache.CacheItem, ByVal Format As String, Optional translateCaptionKeys As Boolean = True) As String
-        If Portal.User(0) IsNot Portal.RealUser(0) Then
+        If Portal.User(0) <> Portal.RealUser(0) Then
             Return Portal.Cache.GetItemText(Portal.User(0), CI.ID, Format)
         Else
             Return TranslateCacheInternal(CI, Format, translateCaptionKeys)

@@ -1,3 +1,4 @@
+Imports OblaTec.BW2Global
 Imports OblaTec.BW2Global.Security
 Imports OblaTec.BW2Browser.Tools
 
@@ -56,8 +57,8 @@ Public Class BusinessSolutionInfo
 
 		' With no developer list, the current portal user becomes the only developer.
 		' IsSolutionOwner is then true for that user.
-		If m_SolutionDevelopersTable Is Nothing OrElse m_SolutionDevelopersTable.ColumnCount = 0 Then
-			m_SolutionDevelopersTable.Columns.Add("SolutionDeveloper_Guid", DataTypeEnum.Integer64)
+		If m_SolutionDevelopersTable Is Nothing OrElse m_SolutionDevelopersTable.Columns.Count = 0 Then
+			m_SolutionDevelopersTable.Columns.Add("SolutionDeveloper_Guid", DataTypeEnum.tLong)
 
 			m_SolutionDevelopersTable.Rows.Add(1)
 			m_SolutionDevelopersTable.CurrentRowIndex = m_SolutionDevelopersTable.RowCount - 1

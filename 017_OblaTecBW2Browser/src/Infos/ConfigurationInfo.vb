@@ -1,7 +1,7 @@
 Imports OblaTec.BW2Browser.Phases
 
 Namespace Infos
-    Public Class ConfigurationInfo
+    Partial Public Class ConfigurationInfo
         Implements IDisposable
 
         Private m_Portal As Portal

@@ -52,6 +52,22 @@ Namespace Infos
         ReadOnly Property Order() As Integer
         Property MethodName() As String
         Property CreateItemGuid() As String
+        Property Type() As ActionInfo.ActionType
+        Property Key() As String
+        Property Level() As Integer
+        Property CaptionKey() As String
+        Property ChildActionsData() As IReadOnlyCollection(Of ChildActionInfo)
+        Property ToolTipTextKey() As String
+        Property ActionTextKey() As String
+        Property ShowInToolbar() As ActionInfo.ActionShowInToolbar
+        Property RibbonProperties() As String
+        Property SecurityEnabled() As Boolean
+        Property Enabled() As Boolean
+        Property ItemOpenStyle() As BwBO.BusinessItem.OpenStyle
+        Property CustomString() As String
+        Property ChangePropertyValues() As Tools.Table
+        Property DefaultValues() As Tools.Table
+        Property SecurityRoles() As Tools.Table
     End Interface
 
     ''' <summary>
@@ -120,6 +136,15 @@ Namespace Infos
         ''' Ermittelt oder legt fest, wie ein Autonumber Wert zusammengesetzt wird.
         ''' </summary>
         Property AutoNumberType() As PropertyInfo.AutoNumberType
+
+        ReadOnly Property ValidationRuleSQL() As String
+        ReadOnly Property ValidationRuleRecommendedSQL() As String
+        Property BrowseGUID() As String
+        Property RequiresValue() As Boolean
+        ReadOnly Property AutoNumberKey() As String
+        Property DefaultValue() As String
+        Property MinValue() As String
+        Property MaxValue() As String
 
     End Interface
 

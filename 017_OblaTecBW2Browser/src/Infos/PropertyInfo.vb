@@ -138,13 +138,13 @@ Namespace Infos
             End Get
         End Property
 
-        Public ReadOnly Property ValidationRuleSQL() As String
+        Public ReadOnly Property ValidationRuleSQL() As String Implements IUpdatablePropertyInfo.ValidationRuleSQL
             Get
                 Return Me.m_ValidationRuleSQL
             End Get
         End Property
 
-        Public ReadOnly Property ValidationRuleRecommendedSQL() As String
+        Public ReadOnly Property ValidationRuleRecommendedSQL() As String Implements IUpdatablePropertyInfo.ValidationRuleRecommendedSQL
             Get
                 Return Me.m_ValidationRuleRecommendedSQL
             End Get
@@ -259,7 +259,7 @@ Namespace Infos
             Return ""
         End Function
 
-        Property BrowseGUID() As String
+        Property BrowseGUID() As String Implements IUpdatablePropertyInfo.BrowseGUID
             Get
                 Return Me.m_BrowseGUID
             End Get
@@ -274,7 +274,7 @@ Namespace Infos
             End Get
         End Property
 
-        Property RequiresValue() As Boolean
+        Property RequiresValue() As Boolean Implements IUpdatablePropertyInfo.RequiresValue
             Get
                 Return Me.m_RequiresValue
             End Get
@@ -292,13 +292,13 @@ Namespace Infos
             End Set
         End Property
 
-        Public ReadOnly Property AutoNumberKey() As String
+        Public ReadOnly Property AutoNumberKey() As String Implements IUpdatablePropertyInfo.AutoNumberKey
             Get
                 Return Me.m_AutoNumberKey
             End Get
         End Property
 
-        Public Property DefaultValue() As String
+        Public Property DefaultValue() As String Implements IUpdatablePropertyInfo.DefaultValue
             Get
                 Return Me.m_Default
             End Get
@@ -307,7 +307,7 @@ Namespace Infos
             End Set
         End Property
 
-        Public Property MinValue() As String
+        Public Property MinValue() As String Implements IUpdatablePropertyInfo.MinValue
             Get
                 Return Me.m_Min
             End Get
@@ -316,7 +316,7 @@ Namespace Infos
             End Set
         End Property
 
-        Public Property MaxValue() As String
+        Public Property MaxValue() As String Implements IUpdatablePropertyInfo.MaxValue
             Get
                 Return Me.m_Max
             End Get

@@ -61,8 +61,8 @@ Namespace Infos
                 m_Items(j) = New PropertyInfo()
                 With m_Items(j)
                     .m_Name = CStr(tb.GetValue(i, "PropertyName"))
-                    If tb.Columns.Contains("Table") Then .m_Table = CStr(tb.GetValue(i, "Table"))
-                    If tb.Columns.Contains("Field") Then
+                    If tb.Columns.Exists("Table") Then .m_Table = CStr(tb.GetValue(i, "Table"))
+                    If tb.Columns.Exists("Field") Then
                         Try
                             ' A value that cannot be turned into a string, such as a database
                             ' null, counts as no field, so the row gets no field key.
@@ -74,13 +74,13 @@ Namespace Infos
                     ' The first true case wins, so a non-empty SQLDatatype takes precedence over
                     ' Datatype.
                     Select Case True
-                        Case tb.Columns.Contains("SQLDatatype") AndAlso CStr(tb.GetValue(i, "SQLDatatype")) <> ""
+                        Case tb.Columns.Exists("SQLDatatype") AndAlso CStr(tb.GetValue(i, "SQLDatatype")) <> ""
                             .m_DataType = GetPropertyDatatype(CStr(tb.GetValue(i, "SQLDatatype")))
                             'one exception added in version 5.1
                             If .m_DataType = BusinessPropertyDataTypeEnum.tInteger AndAlso .m_Name.EndsWith("_id", StringComparison.InvariantCultureIgnoreCase) AndAlso Not .m_Name.StartsWith("item_", StringComparison.InvariantCultureIgnoreCase) Then
                                 .m_DataType = BusinessPropertyDataTypeEnum.tID
                             End If
-                        Case tb.Columns.Contains("Datatype")
+                        Case tb.Columns.Exists("Datatype")
                             .m_DataType = CType(tb.GetValue(i, "Datatype"), BusinessPropertyDataTypeEnum)
                     End Select
 
@@ -90,7 +90,7 @@ Namespace Infos
                         .m_DataType = BusinessPropertyDataTypeEnum.tString
                     End If
 
-                    If tb.Columns.Contains("PropertyType") Then
+                    If tb.Columns.Exists("PropertyType") Then
                         .m_PropertyType = CType(tb.GetValue(i, "PropertyType"), PropertyInfo.PropertyTypeEnum)
                     ' Without a PropertyType column, the type is inferred from names with exactly
                     ' one underscore. The suffix test is case-sensitive: "Customer_ID" becomes ID,
@@ -105,9 +105,9 @@ Namespace Infos
                             End If
                         End If
                     End If
-                    If tb.Columns.Contains("ContentType") Then .m_ContentType = CType(tb.GetValue(i, "ContentType"), PropertyInfo.ContentType)
-                    If tb.Columns.Contains("Editable") Then .m_Editable = CType(tb.GetValue(i, "Editable"), PropertyInfo.Editable)
-                    If tb.Columns.Contains("DeleteMethod") Then
+                    If tb.Columns.Exists("ContentType") Then .m_ContentType = CType(tb.GetValue(i, "ContentType"), PropertyInfo.ContentType)
+                    If tb.Columns.Exists("Editable") Then .m_Editable = CType(tb.GetValue(i, "Editable"), PropertyInfo.Editable)
+                    If tb.Columns.Exists("DeleteMethod") Then
                         .m_DeleteType = CType(tb.GetValue(i, "DeleteMethod"), PropertyInfo.DeleteTypeEnum)
                         ' The copy type always follows the delete method. Without a DeleteMethod
                         ' column, both keep their defaults.
@@ -129,8 +129,8 @@ Namespace Infos
                     .m_ValidationRuleSQL = CStr(tb.GetValue(i, "ValidationRuleSQL"))
                     .m_UpdateParentStatement = CStr(tb.GetValue(i, "UpdateParent"))
 
-                    If tb.Columns.Contains("MaxLength") Then .m_MaxLength = CInt(tb.GetValue(i, "MaxLength"))
-                    If tb.Columns.Contains("AllowNull") Then .m_AllowNull = CBool(tb.GetValue(i, "AllowNull"))
+                    If tb.Columns.Exists("MaxLength") Then .m_MaxLength = CInt(tb.GetValue(i, "MaxLength"))
+                    If tb.Columns.Exists("AllowNull") Then .m_AllowNull = CBool(tb.GetValue(i, "AllowNull"))
 
                     .m_Tags(0) = CStr(tb.GetValue(i, "Tag1"))
                     .m_Tags(1) = CStr(tb.GetValue(i, "Tag2"))
@@ -154,7 +154,7 @@ Namespace Infos
                         ReDim .m_ListItems(t.RowCount - 1)
                         For k = 0 To t.RowCount - 1
                             .m_ListItems(k).Key = CStr(t.GetValue(k, "Key"))
-                            If t.Columns.Contains("CaptionKey") Then
+                            If t.Columns.Exists("CaptionKey") Then
                                 .m_ListItems(k).CaptionKey = CStr(t.GetValue(k, "CaptionKey"))
                             Else
                                 .m_ListItems(k).CaptionKey = ""
@@ -164,19 +164,19 @@ Namespace Infos
                         ' With no list, the result is an empty array rather than Nothing.
                         ReDim .m_ListItems(-1)
                     End If
-                    If tb.Columns.Contains("ListStrict") Then .m_ListStrict = CBool(tb.GetValue(i, "ListStrict"))
-                    If tb.Columns.Contains("RegularExpression") Then .m_RegularExpression = CStr(tb.GetValue(i, "RegularExpression"))
-                    If tb.Columns.Contains("TriggerPrecondition") Then
+                    If tb.Columns.Exists("ListStrict") Then .m_ListStrict = CBool(tb.GetValue(i, "ListStrict"))
+                    If tb.Columns.Exists("RegularExpression") Then .m_RegularExpression = CStr(tb.GetValue(i, "RegularExpression"))
+                    If tb.Columns.Exists("TriggerPrecondition") Then
                         .m_TriggerPrecondition = CStr(tb.GetValue(i, "TriggerPrecondition"))
                         .m_TriggerStatement = CStr(tb.GetValue(i, "TriggerStatement"))
                         .m_TriggerEverytime = CType(tb.GetValue(i, "TriggerEveryTime"), PropertyInfo.TriggerOccurence)
                     End If
-                    If tb.Columns.Contains("UpdateStatement") Then .m_UniqueStatement = CStr(tb.GetValue(i, "UniqueStatement"))
-                    If tb.Columns.Contains("AutoNumber") Then
+                    If tb.Columns.Exists("UpdateStatement") Then .m_UniqueStatement = CStr(tb.GetValue(i, "UniqueStatement"))
+                    If tb.Columns.Exists("AutoNumber") Then
                         .m_AutoNumber = CType(tb.GetValue(i, "AutoNumber"), PropertyInfo.AutoNumberType)
                         .m_AutoNumberKey = CStr(tb.GetValue(i, "AutoNumberKey"))
                     End If
-                    If tb.Columns.Contains("LookUp") Then
+                    If tb.Columns.Exists("LookUp") Then
                         .m_LookUp = CType(tb.GetValue(i, "LookUp"), PropertyInfo.LookUpType)
                         .m_LookUpKey = CStr(tb.GetValue(i, "LookUpKey"))
                         .m_LookUpDestinationField = CStr(tb.GetValue(i, "LookUpDestField"))
@@ -190,16 +190,16 @@ Namespace Infos
                         Dim k As String = .m_Field & "_" & .m_Name
                         m_FieldKeys.Add(k.ToLower(Globalization.CultureInfo.InvariantCulture), i)
                     End If
-                    If tb.Columns.Contains("SQL_Calculation") Then .m_SQLCalculation = CStr(tb.GetValue(i, "SQL_Calculation"))
-                    If tb.Columns.Contains("SynchronizeWithProperty") Then .m_SynchronizeWithProperty = CStr(tb.GetValue(i, "SynchronizeWithProperty"))
-                    If tb.Columns.Contains("RequiresValue") Then .m_RequiresValue = CBool(tb.GetValue(i, "RequiresValue"))
-                    If tb.Columns.Contains("RecommendedValue") Then .m_RecommendedValue = CBool(tb.GetValue(i, "RecommendedValue"))
-                    If tb.Columns.Contains("UpdateParentBOProperty") Then .m_UpdateParentBOProperty = CStr(tb.GetValue(i, "UpdateParentBOProperty"))
-                    If tb.Columns.Contains("UpdateParentUpdateProperty") Then .m_UpdateParentUpdateProperty = CStr(tb.GetValue(i, "UpdateParentUpdateProperty"))
-                    If tb.Columns.Contains("ValidationRuleRecommendedSQL") Then .m_ValidationRuleRecommendedSQL = CStr(tb.GetValue(i, "ValidationRuleRecommendedSQL"))
-                    If tb.Columns.Contains("UniqueValue") Then .m_UniqueValue = CBool(tb.GetValue(i, "UniqueValue"))
-                    If tb.Columns.Contains("RefreshRelatedItem") Then .m_RefreshRelatedItem = CBool(tb.GetValue(i, "RefreshRelatedItem"))
-                    If tb.Columns.Contains("ValidationRuleRecommendedSQL") Then .m_ValidationRuleRecommendedSQL = CStr(tb.GetValue(i, "ValidationRuleRecommendedSQL"))
+                    If tb.Columns.Exists("SQL_Calculation") Then .m_SQLCalculation = CStr(tb.GetValue(i, "SQL_Calculation"))
+                    If tb.Columns.Exists("SynchronizeWithProperty") Then .m_SynchronizeWithProperty = CStr(tb.GetValue(i, "SynchronizeWithProperty"))
+                    If tb.Columns.Exists("RequiresValue") Then .m_RequiresValue = CBool(tb.GetValue(i, "RequiresValue"))
+                    If tb.Columns.Exists("RecommendedValue") Then .m_RecommendedValue = CBool(tb.GetValue(i, "RecommendedValue"))
+                    If tb.Columns.Exists("UpdateParentBOProperty") Then .m_UpdateParentBOProperty = CStr(tb.GetValue(i, "UpdateParentBOProperty"))
+                    If tb.Columns.Exists("UpdateParentUpdateProperty") Then .m_UpdateParentUpdateProperty = CStr(tb.GetValue(i, "UpdateParentUpdateProperty"))
+                    If tb.Columns.Exists("ValidationRuleRecommendedSQL") Then .m_ValidationRuleRecommendedSQL = CStr(tb.GetValue(i, "ValidationRuleRecommendedSQL"))
+                    If tb.Columns.Exists("UniqueValue") Then .m_UniqueValue = CBool(tb.GetValue(i, "UniqueValue"))
+                    If tb.Columns.Exists("RefreshRelatedItem") Then .m_RefreshRelatedItem = CBool(tb.GetValue(i, "RefreshRelatedItem"))
+                    If tb.Columns.Exists("ValidationRuleRecommendedSQL") Then .m_ValidationRuleRecommendedSQL = CStr(tb.GetValue(i, "ValidationRuleRecommendedSQL"))
 
                 End With
                 j += 1

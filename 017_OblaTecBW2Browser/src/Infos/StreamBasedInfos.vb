@@ -593,9 +593,9 @@ Namespace Infos
                 Try
                     If m_Infos.streaminfoversion = 1 Then
                         b = (New BW2Global.Security.CryptoProvider).Encrypt(b, m_Infos.cryptokey _
-                                , BW2Global.Security.EncryptionMethod.AES256 _
+                                , BW2Global.Security.EncryptionMethod.Aes _
                                , BW2Global.Security.CompressionMethod.None _
-                               , BW2Global.Security.MessageAuthenticationMethod.MD5)
+                               , BW2Global.Security.MessageAuthenticationMethod.HmacSha256)
                     ElseIf m_Infos.streaminfoversion = 2 Then
                         b = Cache.FastEncrypt(b)
                     End If

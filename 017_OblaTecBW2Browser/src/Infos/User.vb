@@ -430,7 +430,7 @@ Namespace Infos
         ''' </summary>
         Friend Sub GetUserProperties()
 
-            Dim ui As BusinessItem = m_Portal.Application.m_StartItem.OpenItem(ID, BusinessItem.OpenStyle.tOpenItem, False, Nothing)
+            Dim ui As BusinessItem = m_Portal.Application.m_StartItem.OpenItem(ID, BusinessItem.OpenStyle.OpenForWrite, False, Nothing)
             Try
                 ReDim m_UserProperties(ui.Properties.Count - 1)
 
@@ -694,7 +694,7 @@ Namespace Infos
                             ' The NOT EXISTS guard prevents duplicate rows when another session
                             ' already marked the item.
                             dbs.AddSQL("IF NOT EXISTS (SELECT 1 FROM tbw2ItemsReads WHERE ItemRead_Item_ID = @1 AND ItemRead_User_ID = @2) BEGIN INSERT INTO tbw2ItemsReads (ItemRead_Item_ID, ItemRead_User_ID) VALUES (@1, @2) END", ItemID, ID)
-                            m_Portal.PostServerEvent(dbs, ServerEventEnum.tItemReadUpdate, ItemID, boid, ID, ID, "", "")
+                            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, ItemID, boid, ID, ID, "", "")
                             dbs.Execute()
                         End Using
                         m_ItemReads(ItemID) = True
@@ -706,7 +706,7 @@ Namespace Infos
                             dbs.AddBeginTransaction()
                             dbs.AddCommitAllTransactionsOnExecute()
                             dbs.AddSQL("DELETE FROM tbw2ItemsReads WHERE ItemRead_User_ID=" & ID & " AND ItemRead_Item_ID=" & ItemID)
-                            m_Portal.PostServerEvent(dbs, ServerEventEnum.tItemReadUpdate, ItemID, boid, ID, ID, "", "")
+                            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, ItemID, boid, ID, ID, "", "")
                             dbs.Execute()
                         End Using
                         m_ItemReads.Remove(ItemID)
@@ -738,7 +738,7 @@ Namespace Infos
                             ' the batch.
                             dbs.AddSQLIgnoreException("IF NOT EXISTS (SELECT 1 FROM tbw2ItemsReads WHERE ItemRead_Item_ID = @1 AND ItemRead_User_ID = @2) BEGIN INSERT INTO tbw2ItemsReads (ItemRead_Item_ID, ItemRead_User_ID) VALUES (@1, @2) END", itemId, ID)
                             Dim boid = m_Portal.GetItemBOID(itemId)
-                            m_Portal.PostServerEvent(dbs, ServerEventEnum.tItemReadUpdate, itemId, boid, ID, ID, "", "")
+                            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, itemId, boid, ID, ID, "", "")
                         Next
 
                         dbs.Execute()
@@ -758,7 +758,7 @@ Namespace Infos
 
                             dbs.AddSQLIgnoreException("DELETE FROM tbw2ItemsReads WHERE ItemRead_User_ID=" & ID & " AND ItemRead_Item_ID=" & itemId)
                             Dim boid = m_Portal.GetItemBOID(itemId)
-                            m_Portal.PostServerEvent(dbs, ServerEventEnum.tItemReadUpdate, itemId, boid, ID, ID, "", "")
+                            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, itemId, boid, ID, ID, "", "")
                         Next
                         dbs.Execute()
                     End Using
@@ -869,9 +869,9 @@ Namespace Infos
                                     ' Business objects that disallow server events get a local
                                     ' event instead.
                                     If boi.AllowServerEventsCreateUpdateDelete Then
-                                        m_Portal.PostServerEvent(dbs, ServerEventEnum.tItemReadUpdate, itemID, boi.ID, ID, Long.MaxValue, "", "")
+                                        m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, itemID, boi.ID, ID, Long.MaxValue, "", "")
                                     Else
-                                        m_Portal.PostLocalServerEvent(dbs, ServerEventEnum.tItemReadUpdate, itemID, boi.ID, ID, Long.MaxValue, "", "")
+                                        m_Portal.PostLocalServerEvent(dbs, ServerEventEnum.ItemReadEvent, itemID, boi.ID, ID, Long.MaxValue, "", "")
                                     End If
                                 Next
                                 dbs.AddCommitAllTransactionsOnExecute()
@@ -965,9 +965,9 @@ Namespace Infos
                                 Dim parentBOID As Long = m_Portal.GetItemBOID(parentItemId)
                                 Dim boi As BusinessObjectInfo = m_Portal.ConfigurationInfo.BusinessObjectInfos(parentBOID)
                                 If boi.AllowServerEventsCreateUpdateDelete Then
-                                    m_Portal.PostServerEvent(dbs, ServerEventEnum.tItemReadUpdate, parentItemId, boi.ID, ID, Long.MaxValue, "", "")
+                                    m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, parentItemId, boi.ID, ID, Long.MaxValue, "", "")
                                 Else
-                                    m_Portal.PostLocalServerEvent(dbs, ServerEventEnum.tItemReadUpdate, parentItemId, boi.ID, ID, Long.MaxValue, "", "")
+                                    m_Portal.PostLocalServerEvent(dbs, ServerEventEnum.ItemReadEvent, parentItemId, boi.ID, ID, Long.MaxValue, "", "")
                                 End If
                             Next
 
@@ -1039,20 +1039,20 @@ Namespace Infos
                 userId = ID
             End If
 
-            Dim serverEventType As ServerEventEnum = ServerEventEnum.tItemReadCreate
+            Dim serverEventType As ServerEventEnum = ServerEventEnum.ItemReadEvent
 
             dbs.AddSelectFirstOf("CheckItemRead", "SELECT ItemRead_Item_ID FROM tbw2ItemsReads WHERE ItemRead_User_ID = " & userId & " AND ItemRead_Item_ID = " & itemIdSqlString)
             If isRead Then
-                dbs.AddIf(DBCondition.tIfNotExists, "CheckItemRead")
+                dbs.AddIf(DBCondition.Empty, "CheckItemRead")
                 dbs.AddSQL("INSERT INTO tbw2ItemsReads (ItemRead_User_ID,ItemRead_Item_ID) VALUES (" & userId & "," & itemIdSqlString & ")")
             Else
-                dbs.AddIf(DBCondition.tIfExists, "CheckItemRead")
+                dbs.AddIf(DBCondition.NonEmpty, "CheckItemRead")
                 dbs.AddSQL("DELETE FROM tbw2ItemsReads WHERE ItemRead_User_ID=" & userId & " AND ItemRead_Item_ID=" & itemIdSqlString)
-                serverEventType = ServerEventEnum.tItemReadDelete
+                serverEventType = ServerEventEnum.ItemUnreadEvent
             End If
 
-            m_Portal.PostServerEvent(dbs, ServerEventEnum.tItemReadUpdate, itemIdSqlString, itemBoid, ID, userId, "", "")
-            m_Portal.PostServerEvent(dbs, serverEventType, itemIdSqlString, itemBoid, ID, userId, "", "")
+            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, itemIdSqlString, CStr(itemBoid), ID, userId, "", "")
+            m_Portal.PostServerEvent(dbs, serverEventType, itemIdSqlString, CStr(itemBoid), ID, userId, "", "")
             dbs.AddEndIf()
 
             m_Portal.m_BOIDCache(itemIdSqlString) = itemBoid
@@ -1176,7 +1176,7 @@ Namespace Infos
                     ' neues Item - Create Rechte
                     Return False
                 Else
-                    Dim li As BusinessItem = Portal.CurrentInstance.OpenItem(itemID, BusinessItem.OpenStyle.tOpenItem, Nothing)
+                    Dim li As BusinessItem = Portal.CurrentInstance.OpenItem(itemID, BusinessItem.OpenStyle.OpenForWrite, Nothing)
                     If li Is Nothing Then Return False
                     If CBool(li.Properties(ItemColumnPrefix & "_ItemSecurityActive").Value) Then
                         Dim sel As String = "SELECT TOP 1 " & ItemColumnPrefix & "_ID FROM " & ItemTableName & " WHERE " & ItemColumnPrefix & "_ID = " & CStr(itemID) & " AND " &
@@ -1220,7 +1220,7 @@ Namespace Infos
             Dim allPermissions As New List(Of ItemPermission) From {permission}
             ' For business objects, Read and Create are checked together, so a rule granting
             ' either one satisfies a request for the other.
-            If boi IsNot Nothing AndAlso boi.Type = BusinessObjectInfo.BusinessObjectInfoTypeEnum.tBusinessObject Then
+            If boi IsNot Nothing AndAlso boi.Type = BusinessObjectInfo.ObjectType.Databound Then
                 If permission = ItemPermission.Read Then
                     allPermissions.Add(ItemPermission.Create)
                 ElseIf permission = ItemPermission.Create Then

@@ -50,10 +50,10 @@ Namespace JobEngine
 
             ' The job's own reschedule event is added to the script, so it is sent with the same
             ' Execute as the updates.
-            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.Reschedule, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
             ' The placeholder refers to the "cmds" result set, so it must keep the name given in
             ' AddSelect; one event per selected sub-task.
-            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.Reschedule, "[{ForEach.ResultSet.cmds.JobEngineEntry_ID}]", "[{ForEachOther.JobEngineEntry_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.cmds.JobEngineEntry_ID}]", "[{ForEachOther.JobEngineEntry_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
             scpt.Execute()
         End Sub
 
@@ -76,8 +76,8 @@ Namespace JobEngine
             ' Unlike a full restart, the job goes straight to Running and keeps its DateLiveTick.
             scpt.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_ScheduledDate=NULL, JobEngineEntry_DateStart=NULL, JobEngineEntry_Status_Dimension_ID=" & JobStatus.ID.Running & ", JobEngineEntry_DateEnd=NULL, JobEngineEntry_ErrorText='', JobEngineEntry_ResultXML='' WHERE JobEngineEntry_ID=" & ID)
 
-            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.Reschedule, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
-            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.Reschedule, "[{ForEach.ResultSet.cmds.JobEngineEntry_ID}]", "[{ForEachOther.JobEngineEntry_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.cmds.JobEngineEntry_ID}]", "[{ForEachOther.JobEngineEntry_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
             scpt.Execute()
         End Sub
 
@@ -98,8 +98,8 @@ Namespace JobEngine
             ' is sure to end Completed.
             scpt.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_Status_Dimension_ID=" & JobStatus.ID.Completed & ", JobEngineEntry_DateEnd = GETDATE() WHERE JobEngineEntry_Job_JobEngineEntry_ID=" & ID & " AND JobEngineEntry_Status_Dimension_ID NOT IN (" & JobStatus.ID.Failed & "," & JobStatus.ID.Warning & "," & JobStatus.ID.Running & ")")
 
-            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.Reschedule, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
-            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.Reschedule, "[{ForEach.ResultSet.cmds.JobEngineEntry_ID}]", "[{ForEachOther.JobEngineEntry_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.cmds.JobEngineEntry_ID}]", "[{ForEachOther.JobEngineEntry_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
             scpt.Execute()
         End Sub
 
@@ -120,8 +120,8 @@ Namespace JobEngine
             ' As with completion, Failed, Warning and Running sub-tasks keep their status.
             scpt.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_Status_Dimension_ID=" & JobStatus.ID.Cancelled & ", JobEngineEntry_DateEnd = GETDATE() WHERE JobEngineEntry_Job_JobEngineEntry_ID=" & ID & " AND JobEngineEntry_Status_Dimension_ID NOT IN (" & JobStatus.ID.Failed & "," & JobStatus.ID.Warning & "," & JobStatus.ID.Running & ")")
 
-            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.Reschedule, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
-            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.Reschedule, "[{ForEach.ResultSet.cmds.JobEngineEntry_ID}]", "[{ForEachOther.JobEngineEntry_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.cmds.JobEngineEntry_ID}]", "[{ForEachOther.JobEngineEntry_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
             scpt.Execute()
         End Sub
 

@@ -19,7 +19,7 @@ Namespace Messages
         Private m_statements As ArrayList
 
         Public Sub New(ByVal portal As Portal)
-            MyBase.New(MessageID.BatchMessages, portal)
+            MyBase.New(MessageID.BatchMessageID, portal)
             Me.m_statements = New ArrayList
         End Sub
 

@@ -18,14 +18,14 @@ Public Class DBScriptMessage
     Private m_timeout As Integer = MyBase.Timeout()
 
     Public Sub New(ByVal portal As Portal, ByVal cacheVersion As Int64, ByVal bytes() As Byte)
-        MyBase.New(MessageID.DBScript, portal)
+        MyBase.New(MessageID.DBScriptMessageID, portal)
         Me.m_bytes = bytes
         Me.m_cacheVersion = cacheVersion
     End Sub
 
     Public Sub New(ByVal portal As Portal, ByVal cacheVersion As Int64, ByVal bytes() As Byte, ByVal compressMode As Integer)
         ' Any compressMode other than 0 asks for a gzip reply.
-        MyBase.New(CType(If((compressMode = 0), MessageID.DBScript, MessageID.DBScriptGZ), MessageID), portal)
+        MyBase.New(CType(If((compressMode = 0), MessageID.DBScriptMessageID, MessageID.DBScriptMessageCompressResponseID), MessageID), portal)
         Me.m_bytes = bytes
         Me.m_cacheVersion = cacheVersion
     End Sub

@@ -29,7 +29,7 @@ Namespace Messages
         ''' selects certificate login; otherwise the password is used.
         ''' </summary>
         Friend Sub New(ByVal portal As Portal, ByVal username As String, ByVal password As String, ByVal certificateSubject As String)
-            MyBase.New(MessageID.Login, portal)
+            MyBase.New(MessageID.LoginMessageID, portal)
             portal.m_SessionGuid = Guid.NewGuid.ToString
             portal.User.m_Name = username
 			m_pwd = password
@@ -41,7 +41,7 @@ Namespace Messages
         ''' name are sent instead.
         ''' </summary>
         Friend Sub New(ByVal portal As Portal, ByVal username As String, ByVal windowsHelloCredentional As WindowsHelloCredential)
-            MyBase.New(MessageID.Login, portal)
+            MyBase.New(MessageID.LoginMessageID, portal)
             portal.m_SessionGuid = Guid.NewGuid.ToString
             portal.User.m_Name = username
             m_WindowsHelloCredentional = windowsHelloCredentional
@@ -115,7 +115,7 @@ Namespace Messages
                 ' Byte arrays are written raw without a length prefix, so the salt must stay
                 ' exactly 20 bytes to keep later fields aligned.
                 .Write(salt)
-                .Write(crypto.Encrypt(salt, Me.PWHash, EncryptionMethod.AES128))
+                .Write(crypto.Encrypt(salt, Me.PWHash, EncryptionMethod.AES128, CompressionMethod.None, MessageAuthenticationMethod.None))
                 .Write("")
                 If Not String.IsNullOrEmpty(m_CertificateSubject) Then
                     .Write(m_CertificateSubject)
@@ -178,7 +178,7 @@ Namespace Messages
 
                     ' A server holding a different PWHash produces different bytes, and login
                     ' fails with "invalid Server" before the session key is read.
-                    Dim BytesChkMatch As Byte() = crypto.Encrypt(rndSalt, Me.PWHash, EncryptionMethod.AES128)
+                    Dim BytesChkMatch As Byte() = crypto.Encrypt(rndSalt, Me.PWHash, EncryptionMethod.AES128, CompressionMethod.None, MessageAuthenticationMethod.None)
                     For i As Integer = 0 To 26 'dies ist eine pseudo- Codepruefung, ob die Verschluesselung auf dem Server korrekt 
                         If BytesChkMatch(i) <> rndSaltCheck(i) Then Throw New BW2Exception("invalid Server")
                     Next

@@ -5,7 +5,7 @@ Class LogoutMessage
     Inherits Message
 
     Public Sub New(ByVal portal As Portal)
-        MyBase.New(MessageID.Logout, portal)
+        MyBase.New(MessageID.LogoutMessageID, portal)
     End Sub
 
     ''' <summary>

@@ -64,7 +64,7 @@ Public MustInherit Class Message
 
             ' DBScriptGZ replies are a gzip stream, so the reader decompresses on top of the
             ' transport decoding.
-            If m_id = MessageID.DBScriptGZ Then
+            If m_id = MessageID.DBScriptMessageCompressResponseID Then
                 reader = New IO.BinaryReader(New IO.Compression.GZipStream(ms, IO.Compression.CompressionMode.Decompress))
             Else
                 reader = New IO.BinaryReader(ms)
@@ -83,7 +83,7 @@ Public MustInherit Class Message
         End Try
     End Sub
 
-    Private Function GetRequestContent(ByVal enctype As Byte, ByVal secKey() As Byte) As Byte()
+    Private Function GetRequestContent(ByRef enctype As Byte, ByRef secKey() As Byte) As Byte()
         Dim ms As New IO.MemoryStream
         Dim writer As New IO.BinaryWriter(ms)
         Dim requestBytes() As Byte
@@ -106,7 +106,7 @@ Public MustInherit Class Message
             enctype = enctype Or MessageEncryptionMethod.GZip
         End If
         ' We do not encrypt during persistent login or anonymous login - we use kem instead
-        If m_id = MessageID.PersistentLogin OrElse connection.MustEncrypt = False Then
+        If m_id = MessageID.LoginMessageID OrElse connection.MustEncrypt = False Then
             enctype = enctype Or MessageEncryptionMethod.Kem
         End If
         If connection.MustEncrypt Then
@@ -147,9 +147,9 @@ Public MustInherit Class Message
         If enctype Then
             If enctype And MessageEncryptionMethod.Kexe Then
                 If enctype And MessageEncryptionMethod.GZip Then
-                    requestBytes = sec.Encrypt(requestBytes, secKey, EncryptionMethod.AESCBCPKCS7, CompressionMethod.GZip, MessageAuthenticationMethod.HMACSHA512)
+                    requestBytes = sec.Encrypt(requestBytes, secKey, EncryptionMethod.Aes, CompressionMethod.GZip, MessageAuthenticationMethod.HmacSha256)
                 Else
-                    requestBytes = sec.Encrypt(requestBytes, secKey, EncryptionMethod.AESCBCPKCS7, CompressionMethod.None, MessageAuthenticationMethod.HMACSHA512)
+                    requestBytes = sec.Encrypt(requestBytes, secKey, EncryptionMethod.Aes, CompressionMethod.None, MessageAuthenticationMethod.HmacSha256)
                 End If
             ElseIf enctype And MessageEncryptionMethod.GZip Then
                 requestBytes = sec.Encrypt(requestBytes, secKey, EncryptionMethod.None, CompressionMethod.GZip, MessageAuthenticationMethod.None)
@@ -273,7 +273,7 @@ Public MustInherit Class Message
             Dim ms As IO.MemoryStream = New IO.MemoryStream(responseContent, False)
             Dim reader As IO.BinaryReader = Nothing
 
-            If m_id = MessageID.DBScriptGZ Then
+            If m_id = MessageID.DBScriptMessageCompressResponseID Then
                 reader = New IO.BinaryReader(New IO.Compression.GZipStream(ms, IO.Compression.CompressionMode.Decompress))
             Else
                 reader = New IO.BinaryReader(ms)

@@ -11,7 +11,7 @@ Namespace Messages
         Inherits Message
 
         Public Sub New(ByVal portal As Portal)
-            MyBase.New(MessageID.ServerEvent, portal)
+            MyBase.New(MessageID.ServerEventMessageID, portal)
         End Sub
 
         Protected Overrides Sub OnRequest(ByVal writer As System.IO.BinaryWriter)

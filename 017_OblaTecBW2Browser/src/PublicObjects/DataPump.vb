@@ -299,7 +299,7 @@ Namespace PublicObjects
         End Sub
 
         <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.None)> _
-        Public Sub SyncToBW2() Implements IDataPump.SyncToBW2
+        Public Sub SyncToBW2() Implements IDataPump.SyncToCYRIVO
 
             ' At most 100 queued rows are handled per call.
             m_dpo = GetTable("SELECT TOP 100 * FROM tbw2DataPumpDBSourceItems")
@@ -386,7 +386,7 @@ Namespace PublicObjects
                                 ' falls through to the SQL lookup.
                                 Dim idx As Long = om.KeyLookup(key)
                                 If idx <> 0 Then
-                                    Dim bi As BusinessObjects.BusinessItem = OpenItem(idx, BusinessObjects.BusinessItem.OpenStyle.DBScript, Nothing)
+                                    Dim bi As BusinessObjects.BusinessItem = OpenItem(idx, BusinessObjects.BusinessItem.OpenStyle.Normal, boi:=Nothing)
                                     MapObject(om, bi, tbl)
                                     bi.SaveAndCloseToDBScript(dbs, False)
                                     itemWasFound = True
@@ -399,7 +399,7 @@ Namespace PublicObjects
                                 Dim tbl2 As Tools.Table = GetTable(om.SelectItemsByKey(flds))
                                 For k As Integer = 0 To tbl2.RowCount - 1
 
-                                    Dim bi As BusinessObjects.BusinessItem = OpenItem(CLng(tbl2.GetValue(k, "Item_ID")), CLng(tbl2.GetValue(k, "Item_BOID")), BusinessObjects.BusinessItem.OpenStyle.DBScript)
+                                    Dim bi As BusinessObjects.BusinessItem = OpenItem(CLng(tbl2.GetValue(k, "Item_ID")), CLng(tbl2.GetValue(k, "Item_BOID")), BusinessObjects.BusinessItem.OpenStyle.Normal)
                                     MapObject(om, bi, tbl)
                                     bi.SaveAndCloseToDBScript(dbs, False)
                                 Next
@@ -441,7 +441,7 @@ Namespace PublicObjects
         End Sub
 
         <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.None)> _
-        Public Sub SyncFromBW2() Implements IDataPump.SyncFromBW2
+        Public Sub SyncFromBW2() Implements IDataPump.SyncFromCYRIVO
 
         End Sub
 

@@ -93,7 +93,7 @@ Namespace PublicObjects
                         m_DestinationFields.SetValue(m_DestinationFields.CurrentRowIndex, "MAPPING_TYPE", AType)
                         m_DestinationFields.SetValue(m_DestinationFields.CurrentRowIndex, "MAPPING_FIELD", AField)
                         m_DestinationFields.SetValue(m_DestinationFields.CurrentRowIndex, "MAPPING_EXPRESSION", AExpression)
-                        CType(Host.Item("TGDestinationFields"), Controls.TreeGrid).RefreshData()
+                        CType(Host.Control("TGDestinationFields"), Controls.TreeGrid).RefreshData()
                     End If
                 End With
             ElseIf sender.Name = "TGDestinationFields" AndAlso e.Name = "MenuItem.DeleteItem" Then
@@ -121,20 +121,20 @@ Namespace PublicObjects
                                           & "DATA_TYPE, " & "COLUMN_DEFAULT " _
                                           & "FROM INFORMATION_SCHEMA.COLUMNS " _
                                           & "WHERE TABLE_NAME=" & Properties("DataPumpMapObject_SourceTableName").GetValueSQL(True, DateFormat.GeneralDate) & " ORDER BY ORDINAL_POSITION ASC")
-                CType(Host.Item("TGSourceFields"), Controls.TreeGrid).InnerTable = m_SourceFields
+                CType(Host.Control("TGSourceFields"), Controls.TreeGrid).InnerTable = m_SourceFields
             End If
 
             If reason Is Nothing OrElse reason.Name = "DataPumpMapObject_BusinessObjectGuid" Then
                 m_DestinationFields = New Tools.Table
-                m_DestinationFields.Columns.Add("COLUMN_NAME", BW2Global.DataTypeEnum.ftString)
-                m_DestinationFields.Columns.Add("CHARACTER_MAXIMUM_LENGTH", BW2Global.DataTypeEnum.ftString)
-                m_DestinationFields.Columns.Add("IS_NULLABLE", BW2Global.DataTypeEnum.ftBoolean)
-                m_DestinationFields.Columns.Add("REQUIRES_VALUE", BW2Global.DataTypeEnum.ftBoolean)
-                m_DestinationFields.Columns.Add("DATA_TYPE", BW2Global.DataTypeEnum.ftString)
-                m_DestinationFields.Columns.Add("COLUMN_DEFAULT", BW2Global.DataTypeEnum.ftString)
-                m_DestinationFields.Columns.Add("MAPPING_TYPE", BW2Global.DataTypeEnum.ftString)
-                m_DestinationFields.Columns.Add("MAPPING_FIELD", BW2Global.DataTypeEnum.ftString)
-                m_DestinationFields.Columns.Add("MAPPING_EXPRESSION", BW2Global.DataTypeEnum.ftString)
+                m_DestinationFields.Columns.Add("COLUMN_NAME", BW2Global.DataTypeEnum.tString)
+                m_DestinationFields.Columns.Add("CHARACTER_MAXIMUM_LENGTH", BW2Global.DataTypeEnum.tString)
+                m_DestinationFields.Columns.Add("IS_NULLABLE", BW2Global.DataTypeEnum.tBoolean)
+                m_DestinationFields.Columns.Add("REQUIRES_VALUE", BW2Global.DataTypeEnum.tBoolean)
+                m_DestinationFields.Columns.Add("DATA_TYPE", BW2Global.DataTypeEnum.tString)
+                m_DestinationFields.Columns.Add("COLUMN_DEFAULT", BW2Global.DataTypeEnum.tString)
+                m_DestinationFields.Columns.Add("MAPPING_TYPE", BW2Global.DataTypeEnum.tString)
+                m_DestinationFields.Columns.Add("MAPPING_FIELD", BW2Global.DataTypeEnum.tString)
+                m_DestinationFields.Columns.Add("MAPPING_EXPRESSION", BW2Global.DataTypeEnum.tString)
 
                 ' If the object lookup or filling fails, the grid still gets the table with its
                 ' columns and whatever rows were filled.
@@ -166,7 +166,7 @@ Namespace PublicObjects
                 Catch
                 End Try
 
-                CType(Host.Item("TGDestinationFields"), Controls.TreeGrid).InnerTable = m_DestinationFields
+                CType(Host.Control("TGDestinationFields"), Controls.TreeGrid).InnerTable = m_DestinationFields
             End If
 
             ' The saved map is applied on every sync, after any rebuild, so mappings land on the
@@ -192,7 +192,7 @@ Namespace PublicObjects
                     Properties("Runtime_SourceKey_Format").Value = Join(Map.SourceKeyFields, ";")
                     Properties("Runtime_DestinationKey_Format").Value = Join(Map.DestinationKeyFields, ";")
                     Properties("Runtime_UseKeyCache").Value = Map.UseKeyCache
-                    CType(Host.Item("TGDestinationFields"), Controls.TreeGrid).RefreshData()
+                    CType(Host.Control("TGDestinationFields"), Controls.TreeGrid).RefreshData()
 
                 Catch ex As Exception
                     System.Console.WriteLine(ex.Message)
@@ -297,7 +297,7 @@ Namespace PublicObjects
                             Properties("Runtime_SourceKey_Format").Value = Map.OrigSourceKeyFields
                             Properties("Runtime_DestinationKey_Format").Value = Map.OrigDestinationKeyFields
                             Properties("Runtime_UseKeyCache").Value = Map.UseKeyCache
-                            CType(Host.Item("TGDestinationFields"), Controls.TreeGrid).RefreshData()
+                            CType(Host.Control("TGDestinationFields"), Controls.TreeGrid).RefreshData()
                         Catch ex As Exception
                             System.Console.WriteLine(ex.Message)
                         End Try

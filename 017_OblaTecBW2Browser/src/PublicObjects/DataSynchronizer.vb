@@ -95,11 +95,11 @@ Namespace PublicObjects
             m_hashtable = New Hashtable
             FillDependencies(Portal.ConfigurationInfo.BusinessObjectInfos.Item(BOGuid), 0)
 
-            DirectCast(Me.Host.Item("TGDependency"), OblaTec.BW2Browser.Controls.TreeGrid).InnerTable = tbl
+            DirectCast(Me.Host.Control("TGDependency"), OblaTec.BW2Browser.Controls.TreeGrid).InnerTable = tbl
         End Sub
 
         Protected Overrides Sub OnCreate()
-            With Me.Properties.Add("Runtime_BusinessObjectGuid", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, Infos.PropertyInfo.ContentType.Plain, 0)
+            With Me.Properties.Add("Runtime_BusinessObjectGuid", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
                 .BrowseGUID = "6757bd16-bb73-4418-96b9-0371e087edee"
             End With
         End Sub

@@ -143,8 +143,8 @@ Public Class PortalActivityAdministration
     Private Sub m_Port_ServerEvent(ByVal se As BW2Global.ServerEvent) Handles m_Port.ServerEvent
         Dim l_EventType As ServerEventEnum = CType(se.ServerEvent_Type_ID, ServerEventEnum)
         Select Case l_EventType
-            Case ServerEventEnum.ServerEventType_Session_Update, _
-                ServerEventEnum.ServerEventType_Session_Insert
+            Case ServerEventEnum.LogoutEvent, _
+                ServerEventEnum.LoginEvent
                 ' Only a visible, already shown session grid is flagged. The reload waits for
                 ' ServerEventUpdateComplete, so a burst of events gives one reload.
                 If Visible AndAlso Host IsNot Nothing AndAlso Host("TGSessions") IsNot Nothing AndAlso Not Host("TGSessions").NotYetVisible Then

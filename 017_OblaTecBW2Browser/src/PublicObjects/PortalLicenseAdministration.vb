@@ -24,7 +24,7 @@ Public Class PortalLicenseAdministration
 
         Properties.Add("Runtime_PortalInfo_Name", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, 0).ReadOnly = True
         Properties.Add("Runtime_PortalInfo_Organization", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True).ReadOnly = True
-        Properties.Add("Runtime_PortalInfo_OrganizationWebsite", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.tUrl).ReadOnly = True
+        Properties.Add("Runtime_PortalInfo_OrganizationWebsite", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctWebsite).ReadOnly = True
         Properties.Add("Runtime_PortalInfo_PortalGuid", BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, 0).ReadOnly = True
         ' The GUID property is read-only, so its value is set through OverrideReadOnly instead of
         ' Value.
@@ -33,7 +33,7 @@ Public Class PortalLicenseAdministration
         Try
             ' The values are copied once, at creation. The item is closed in Finally even if a
             ' property lookup throws.
-            Item = Portal.OpenItem(Portal.GUID, BusinessItem.OpenStyle.cReadOnly)
+            Item = Portal.OpenItem(Portal.GUID, BusinessItem.OpenStyle.OpenReadOnly)
             Properties.Item("Runtime_PortalInfo_Name").Value = Item.Properties.Item("PortalInfo_Name").Value
             Properties.Item("Runtime_PortalInfo_Organization").Value = Item.Properties.Item("PortalInfo_Organization").Value
             Properties.Item("Runtime_PortalInfo_OrganizationWebsite").Value = Item.Properties.Item("PortalInfo_OrganizationWebsite").Value
@@ -106,7 +106,7 @@ Public Class PortalLicenseAdministration
     End Sub
     Private Sub SolutionImport()
         ' Opened for edition for the wizard and closed in Finally however the import ends.
-        Dim l_Port As Portal = OpenItem(Portal.GUID, BusinessItem.OpenStyle.cEdition)
+        Dim l_Port As SystemSolution.Portal = OpenItem(Portal.GUID, BusinessItem.OpenStyle.OpenForWrite)
         Try
 
 

@@ -12,9 +12,9 @@ Public MustInherit Class ServicePlugInBase
 
     Private m_Service As BW2ServiceBase
 
-    Private WithEvents m_App As BW2Global.Application
+    Private WithEvents m_App As Application
 
-    Private WithEvents m_Portal As BW2Global.Portal
+    Private WithEvents m_Portal As Portal
 
     Private m_Status As ServicePlugInStatus = ServicePlugInStatus.NotInitialized
 
@@ -41,7 +41,7 @@ Public MustInherit Class ServicePlugInBase
     ''' <summary>
     ''' Portal of the service
     ''' </summary>
-    Protected ReadOnly Property Portal As BW2Global.Portal
+    Protected ReadOnly Property Portal As Portal
         Get
             Return m_Portal
 
@@ -89,7 +89,7 @@ Public MustInherit Class ServicePlugInBase
         m_Portal = m_App.Portal
 
         OnInit() ' tell derived class
-        If m_Status = ServicePlugInStatus.Null Then ' still null after init
+        If m_Status = ServicePlugInStatus.NotInitialized Then ' still null after init
             m_Status = ServicePlugInStatus.NotInitialized
         End If
     End Sub
@@ -267,7 +267,7 @@ Public MustInherit Class ServicePlugInBase
 
             ' A plug-in whose status is Null goes straight to Stopped. Otherwise Start sees
             ' Terminating and sets Stopped itself.
-            If m_Status = ServicePlugInStatus.Null Then
+            If m_Status = ServicePlugInStatus.NotInitialized Then
                 m_Status = ServicePlugInStatus.Stopped
             Else
                 m_Status = ServicePlugInStatus.Terminating

@@ -129,6 +129,8 @@ Namespace Skin
 
     ''' <summary>Status der Controls</summary>
     <Flags()> Public Enum ControlState
+        ''' <summary>Kein besonderer Status</summary>
+        Normal = 0
         ''' <summary>Einrasten der Maustaste</summary>
         Pressed = 1
         ''' <summary>Deaktiviert</summary>

@@ -11,8 +11,8 @@ Namespace SystemSolution
         Inherits BusinessItem
 
         Protected Overrides Sub OnCreate()
-            Properties.Add("SolutionDeveloper_Guid", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, Infos.PropertyInfo.ContentType.None, 0).BrowseGUID = "85099e76-655a-4a4a-bd35-56de3c5100e1"
-            Properties.Add("ReturnValue", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.None, 0)
+            Properties.Add("SolutionDeveloper_Guid", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, Infos.PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = "85099e76-655a-4a4a-bd35-56de3c5100e1"
+            Properties.Add("ReturnValue", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
         Protected Friend Overrides Sub OnMenuItemClickInternal(sender As Tools.MenuItem, Button As MouseButtons)

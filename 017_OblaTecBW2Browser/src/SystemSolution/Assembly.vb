@@ -84,7 +84,7 @@ Public Class Assembly
         If TypeOf Parent Is Solution Then
             Return CStr(Parent.Properties(field).Value)
         Else
-            Dim solution As BusinessItem = OpenItem(CStr(Properties("BusinessSolutionGUID").Value), BusinessItem.OpenStyle.Browse, False)
+            Dim solution As BusinessItem = OpenItem(CStr(Properties("BusinessSolutionGUID").Value), BusinessItem.OpenStyle.Normal, False)
             Try
                 Return CStr(solution.Properties(field).Value)
             Finally
@@ -255,7 +255,7 @@ Public Class Assembly
         ' Publish is only offered where the developer actions menu exists.
         If developerMenu IsNot Nothing Then
             Call SharedActions.AddSeparatorToMenu(developerMenu)
-            Call SharedActions.AddActionToMenu(developerMenu, "Publish", "Publish", "code_webservice", "", Nothing, Infos.ActionInfo.ActionShowInToolbar.None, Infos.ActionInfo.ControlActionAvailability.Always)
+            Call SharedActions.AddActionToMenu(developerMenu, "Publish", "Publish", "code_webservice", "", Nothing, Infos.ActionInfo.ActionShowInToolbar.No, Infos.ActionInfo.ControlActionAvailability.All)
         End If
     End Sub
 

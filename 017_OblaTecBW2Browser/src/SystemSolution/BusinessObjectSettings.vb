@@ -22,7 +22,7 @@ Public Class BusinessObjectSettings
         Properties.Item("BusinessObjectSetting_BusinessObject_Guid").ListStrict = True
         Properties.Item("BusinessObjectSetting_BusinessObject_Guid").ListItems = listItems
 
-        With Properties.Add("Runtime_Active", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, False, Infos.PropertyInfo.ContentType.NoContent)
+        With Properties.Add("Runtime_Active", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, False, Infos.PropertyInfo.ContentType.ctNormal)
             ' Stored Active 1 maps to False, 2 to True, and any other value to Nothing. This must
             ' stay the inverse of the mapping in OnPropertyChanged.
             Select Case CInt(Properties.Item("BusinessObjectSetting_BusinessObject_Active").Value)
@@ -105,7 +105,7 @@ Public Class BusinessObjectSettings
                 Portal.WriteMutation(dbs, "[{ResultSet.BOItemID.Item_ID}]", BO_itemID)
 
                 'put the business object in Cache so that the object is still in cache after the commit
-                Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.putInCache, "[{ResultSet.BOItemID.Item_ID}]", BO_itemID, Portal.User.ID, Long.MaxValue, "", "")
+                Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.UpdateEvent, "[{ResultSet.BOItemID.Item_ID}]", CStr(BO_itemID), Portal.User.ID, Long.MaxValue, "", "")
 
             Catch
                 'object not created yet
@@ -234,7 +234,7 @@ Public Class BusinessObjectSettings
     Public Shared Function GetBusinessObjectsList(BItem As BusinessObjects.BusinessItem) As Tools.ListItems
         'Get registered tables that are customizable or exportchange : We dont want MAP,PRJ,TPL,SPACE,RESP
         Dim listItems As New Tools.ListItems(False)
-        Dim p As Portal = BItem.Portal
+        Dim p As OblaTec.BW2Browser.Portal = BItem.Portal
         Dim incorrectList() As String = New String() {"6757bd16-bb73-4418-96b9-0371e087edee",
                                    "3231470f-6b50-41a5-827b-26280d49c25d",
                                    "36c4a51a-a5ca-42df-beea-e36eb787b30e",

@@ -116,12 +116,12 @@ Namespace SystemSolution
 
     Protected Overrides Sub OnControlEvent(sender As Forms.Control, e As Forms.ControlEventArg)
 
-      Dim Ctrl As Controls.ICtrlTreeGrid
+      Dim Ctrl As BW2Browser.Controls.ICtrlTreeGrid
       Dim t As Table
 
       Select Case sender.Name
         Case "TGItems"
-          Ctrl = CType(Host("TGItems"), Controls.ICtrlTreeGrid)
+          Ctrl = CType(Host("TGItems"), BW2Browser.Controls.ICtrlTreeGrid)
           t = Ctrl.InnerTable
           If e.Name = "SelectRow" Then
             Properties("Value").Value = t.GetValue(t.CurrentRowIndex, "Item_Guid")
@@ -144,12 +144,12 @@ Namespace SystemSolution
 
     Protected Overrides Sub OnControlEvent(sender As Forms.Control, e As Forms.ControlEventArg)
 
-      Dim Ctrl As Controls.ICtrlTreeGrid
+      Dim Ctrl As BW2Browser.Controls.ICtrlTreeGrid
       Dim t As Table
 
       Select Case sender.Name
         Case "TGItems"
-          Ctrl = CType(Host("TGItems"), Controls.ICtrlTreeGrid)
+          Ctrl = CType(Host("TGItems"), BW2Browser.Controls.ICtrlTreeGrid)
           t = Ctrl.InnerTable
           If e.Name = "SelectRow" Then
             Properties("Value").Value = t.GetValue(t.CurrentRowIndex, "Item_ID")
@@ -169,13 +169,13 @@ Namespace SystemSolution
     Protected Overrides Sub OnCreate()
       ' The Runtime_ properties are typed views of the stored ItemRule_ values: Triboolean
       ' integers and ARGB integers.
-      Properties.Add("Runtime_Bold", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.EditBox, 0)
-      Properties.Add("Runtime_Italic", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.EditBox, 0)
-      Properties.Add("Runtime_Underline", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.EditBox, 0)
-      Properties.Add("Runtime_Strikethrough", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.EditBox, 0)
-      Properties.Add("Runtime_BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, Infos.PropertyInfo.ContentType.TextBox, 0)
-      Properties.Add("Runtime_FontColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, Infos.PropertyInfo.ContentType.TextBox, 0)
-      Properties.Add("Runtime_BorderColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, Infos.PropertyInfo.ContentType.TextBox, 0)
+      Properties.Add("Runtime_Bold", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("Runtime_Italic", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("Runtime_Underline", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("Runtime_Strikethrough", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("Runtime_BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("Runtime_FontColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("Runtime_BorderColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
       SyncBool("Runtime_Bold", "ItemRule_Bold")
       SyncBool("Runtime_Italic", "ItemRule_Italic")

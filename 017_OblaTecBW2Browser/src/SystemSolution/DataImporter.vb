@@ -693,7 +693,7 @@ Public Class DataImporter
 
     Protected Overrides Sub OnCreate()
         Menus.Add("CheckSyntax", "CheckSyntax", "spellcheck", "")
-        Properties.Add("Runtime_DoNotCreateObjects", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.None, 0)
+        Properties.Add("Runtime_DoNotCreateObjects", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
         If (Properties.Exists("XMLConfiguration_ConfigXML")) Then
             m_BusinessObjectGuid = CStr(Properties("XMLConfiguration_BusinessObject_Guid").Value)
             m_ConfigXML = CStr(Properties("XMLConfiguration_ConfigXML").Value)

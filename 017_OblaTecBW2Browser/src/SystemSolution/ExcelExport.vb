@@ -22,7 +22,7 @@ Namespace SystemSolution
       ' No rows means no workbook is produced and no message is shown.
       If Result Is Nothing OrElse Result.RowCount <= 0 Then Exit Sub
       Dim exp As New Excel.Export(m_BItem, Result)
-      exp.fs(1, 1)
+      exp.Export(1, 1)
     End Sub
   End Class
 

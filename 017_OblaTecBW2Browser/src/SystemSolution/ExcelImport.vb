@@ -73,7 +73,7 @@ Namespace SystemSolution
           Dim KeyValues As String = GetValue(m_ExcelDataRowIndex, m_KeyColumn)
           Dim Item As BusinessItem = Nothing
           Try
-            Item = m_BItem.OpenItem(KeyValues, BusinessItem.OpenStyle.ReadWrite)
+            Item = m_BItem.OpenItem(KeyValues, BusinessItem.OpenStyle.OpenForWrite)
             OnUpdateItem(DBS, Item)
             SetValues(Item)
             Item.SaveAndCloseToDBScript(DBS, False)

@@ -268,7 +268,7 @@ Namespace SystemSolution
                         Using script As DBScript = Me.Portal.CreateDBScript
                             script.AddBeginTransaction()
                             script.AddCommitAllTransactionsOnExecute()
-                            Me.Portal.PostServerEvent(script, ServerEventEnum.BW2UsersSetPasswordExpired, Long.MaxValue, Long.MaxValue, 0, Me.Portal.SessionID, "PasswordExpired", "")
+                            Me.Portal.PostServerEvent(script, ServerEventEnum.AsyncNotificationEvent, Long.MaxValue, Long.MaxValue, 0, Me.Portal.SessionID, "PasswordExpired", "")
                             script.Execute()
                         End Using
                         Exit Sub
@@ -398,7 +398,7 @@ Namespace SystemSolution
         Public Sub SolutionImport()
             ' CType throws if the opened item is not a Portal. The Finally closes the window even
             ' if the wizard throws.
-            Dim portalItem As Portal = CType(OpenItem(Me.Portal.GUID, OpenStyle.Windowed), Portal)
+            Dim portalItem As Portal = CType(OpenItem(Me.Portal.GUID, OpenStyle.Normal), Portal)
             Try
                 Dim wizard As New SolutionImportWizard(portalItem)
                 wizard.SolutionImport()

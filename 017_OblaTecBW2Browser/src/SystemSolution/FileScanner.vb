@@ -103,7 +103,7 @@ Public Class FileScanner
             End If
         Next
 
-        Dim TreeGridFiles As TreeGrid = Me.Host.item("TreeGridFiles")
+        Dim TreeGridFiles As TreeGrid = CType(Me.Host.Control("TreeGridFiles"), TreeGrid)
 
         TreeGridFiles.InnerTable = Me.m_tbFiles
         TreeGridFiles.RefreshData()

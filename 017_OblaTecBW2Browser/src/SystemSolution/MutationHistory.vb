@@ -26,8 +26,8 @@ Namespace SystemSolution
             End If
         End Sub
         Protected Overrides Sub OnCreate()
-            Properties.Add("Runtime_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, False, 0)
-            Properties.Add("Runtime_SelectedMutation_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, False, 0)
+            Properties.Add("Runtime_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_SelectedMutation_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
             Menus.Add("OpenMutationMenu", "Compare", "Copy", "")
         End Sub
@@ -39,7 +39,7 @@ Namespace SystemSolution
                 CType(sender, TreeGrid).RowContextMenu = New Tools.MenuBar()
                 CType(sender, TreeGrid).RowContextMenu.Add(Menus("OpenMutationMenu"))
                 Dim tDetails = CType(sender, TreeGrid).InnerTable
-                Dim tMutations = CType(sender.Container.Host.Item("TreeGridMutations"), TreeGrid).InnerTable
+                Dim tMutations = CType(sender.Container.Host.Control("TreeGridMutations"), TreeGrid).InnerTable
                 ' Item and mutation come from the current row of the mutations grid, so the
                 ' comparison follows the selected version.
                 Dim item_id = CLng(tMutations.GetValue(tMutations.CurrentRowIndex, "Mutation_Item_ID"))
@@ -261,7 +261,7 @@ Namespace SystemSolution
 
         Protected Overrides Sub OnLayout()
             MyBase.OnLayout()
-            m_TGMutations = CType(Host.Item("TreeGridMutations"), TreeGrid)
+            m_TGMutations = CType(Host.Control("TreeGridMutations"), TreeGrid)
 
             ' The time zone note is added to the caption only when conversion is active.
             If Me.Portal.TimeZoneConversion.IsRequired Then

@@ -36,7 +36,7 @@ Namespace SystemSolution
         Public Function GetOverriddenItemGuids(boi As Infos.BusinessObjectInfo) As Tools.Table
 
             Dim overriddenItemGuids As Tools.Table = New Tools.Table()
-            overriddenItemGuids.Columns.Add("BusinessObjectSetting_Item_Guid", BW2Global.DataTypeEnum.tWideString)
+            overriddenItemGuids.Columns.Add("BusinessObjectSetting_Item_Guid", BW2Global.DataTypeEnum.tString)
 
             Dim ItemsInBusObj As ArrayList = m_boGuidsItemGuids.ItemArrayList(boi.GUID)
 

@@ -175,7 +175,7 @@ Public Class Portal
   ''' </summary>
   Private Sub m_Port_ServerEvent(ByVal se As ServerEvent) Handles m_Port.ServerEvent
     Select Case se.ServerEvent_Type_ID
-    Case ServerEventEnum.SESS_EnteredSystem, ServerEventEnum.SESS_ExitedSystem
+    Case ServerEventEnum.LoginEvent, ServerEventEnum.LogoutEvent
       If Visible Then
         If (Not Host("TGSessions") Is Nothing) AndAlso (Not Host("TGSessions").NotYetVisible) Then
           ' Skipped while the screen is hidden or the grid has never been shown.
@@ -284,7 +284,7 @@ Public Class Portal
   End Sub
 
   Private Sub AssignIntegratedSecurity()
-    Dim lUsers As LDAP.LDAPUserInfoCollection = LDAP.GetUserTable()
+    Dim lUsers As Table = LDAP.GetUserTable()
     Dim tgIntegratedSecurityUsers = CType(Host("TGIntegratedSecurity"), Controls.TreeGrid)
     Dim tIntegratedSecurityUsers = tgIntegratedSecurityUsers.InnerTable
 
@@ -385,7 +385,7 @@ Public Class Portal
     fhconvert.BusinessItem.Close()
 
     Dim bir As BusinessObjects.BusinessItem = OpenItem(ID)
-    Dim biq As BusinessObjects.BusinessItem = CreateItem(ID, Nothing, False)
+    Dim biq As BusinessObjects.BusinessItem = CreateItem(ID, CType(Nothing, Database.DBScript), False)
     If bir.Properties("Layout").Value Is Nothing = False Then
       b = bir.Properties("Layout").Value
       biq.Show(b, fhconvert)
@@ -505,7 +505,7 @@ Public Class Portal
       ds.AddCommitAllTransactionsOnExecute
 
       ' The restart is queued as a job and carried out when the job engine picks it up.
-      JobEngine.JobEngine.AddJobToDBScript(ds, "RestartService", Guid.NewGuid.ToString, New Specialized.NameValueCollection, 0, "")
+      JobEngine.JobEngine.AddJobToDBScript(ds, "RestartService", System.Guid.NewGuid.ToString, New Specialized.NameValueCollection, 0, "")
       ds.Execute()
     End Using
 
@@ -516,7 +516,7 @@ Public Class Portal
     Using ds = Me.Application.CreateDBScript
       ds.AutomaticCacheUpdate = False
       ds.AddBeginTransaction()
-      Me.Portal.PostServerEvent(ds, ServerEventEnum.WEBS_ManualRestart, Long.MaxValue, Long.MaxValue, Me.ID, Long.MaxValue, "Web server manual restart", "")
+      Me.Portal.PostServerEvent(ds, ServerEventEnum.ShuttingDownEvent, Long.MaxValue, Long.MaxValue, Me.ID, Long.MaxValue, "Web server manual restart", "")
       ds.AddCommitAllTransactionsOnExecute
       ds.Execute()
     End Using
@@ -536,7 +536,7 @@ Public Class Portal
     End If
 
     ' Cancel is the default answer.
-    If Me.Ask(OkCancelResult.Cancel, $"Apply {customizations.Count()} customizations: {String.Join(",", customizations)} ?", "Prime") <> OkCancelResult.OK Then
+    If Me.Ask(Of IInteractive)(OkCancelResult.Cancel, $"Apply {customizations.Count()} customizations: {String.Join(",", customizations)} ?", "Prime") <> OkCancelResult.OK Then
       Return
     End If
 

@@ -18,10 +18,10 @@ Namespace SystemSolution
         ''' stored PortalStorage_* values. Any blank value is shown as the placeholder.
         ''' </summary>
         Protected Overrides Sub OnCreate()
-            Me.Properties.Add("ServerName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Text)
-            Me.Properties.Add("DatabaseName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Text)
-            Me.Properties.Add("UserName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Text)
-            Me.Properties.Add("UserPassword", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Text)
+            Me.Properties.Add("ServerName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
+            Me.Properties.Add("DatabaseName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
+            Me.Properties.Add("UserName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
+            Me.Properties.Add("UserPassword", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
 
             Dim serverName = CStr(Me.Properties("PortalStorage_ServerName").Value).Trim()
             Dim dbName = CStr(Me.Properties("PortalStorage_DatabaseName").Value).Trim()

@@ -42,7 +42,7 @@ Public Class ProgressItem
     ''' DarkRed is also the failure marker in KeepOpenAfterProcessDone, so a run that never changes
     ''' the colour counts as failed when it reaches 100%.
     ''' </summary>
-    Private m_color As Drawing.Color = System.Drawing.Color.DarkRed
+    Private m_color As System.Drawing.Color = System.Drawing.Color.DarkRed
     Private m_custom As New Hashtable
 
 
@@ -72,7 +72,7 @@ Public Class ProgressItem
     Protected Overridable Sub OnCancel()
         If m_cancel Then
             m_cancel = True
-            Host.Item("ButtonCancel").Enabled = False
+            Host.Control("ButtonCancel").Enabled = False
             If KeepOpenForAnyResult Then
                 ShowCloseButton()
             Else
@@ -82,7 +82,7 @@ Public Class ProgressItem
             ' button.
             RaiseEvent Cancel(Me)
         Else
-            Host.Item("ButtonCancel").Enabled = True
+            Host.Control("ButtonCancel").Enabled = True
         End If
     End Sub
 
@@ -105,11 +105,11 @@ Public Class ProgressItem
         If m_title <> "" Then
             Host.CurrentCaption = m_title
         End If
-        CType(Host.Item("LabelLine1"), Label).CurrentCaption = m_line1
-        CType(Host.Item("LabelLine2"), Label).CurrentCaption = m_line2
-        CType(Host.Item("LabelLine3"), Label).CurrentCaption = m_line3
-        CType(Host.Item("LabelLine4"), Label).CurrentCaption = m_line4
-        CType(Host.Item("Icon"), Picture).PictureKey = m_icon
+        CType(Host.Control("LabelLine1"), Label).CurrentCaption = m_line1
+        CType(Host.Control("LabelLine2"), Label).CurrentCaption = m_line2
+        CType(Host.Control("LabelLine3"), Label).CurrentCaption = m_line3
+        CType(Host.Control("LabelLine4"), Label).CurrentCaption = m_line4
+        CType(Host.Control("Icon"), Picture).PictureKey = m_icon
 
         Try
             Host.CurrentIcon = Me.GetIcon(m_iconTitle)
@@ -147,7 +147,7 @@ Public Class ProgressItem
             ' Before the dialog is shown, the value is only stored and OnLayout applies it. The
             ' same holds for the other lines and the icon.
             If Visible Then
-                CType(Host.Item("LabelLine1"), Label).CurrentCaption = m_line1
+                CType(Host.Control("LabelLine1"), Label).CurrentCaption = m_line1
             End If
             UpdateTitle()
         End Set
@@ -163,7 +163,7 @@ Public Class ProgressItem
         Set(ByVal value As String)
             m_line2 = value
             If Visible Then
-                CType(Host.Item("LabelLine2"), Label).CurrentCaption = m_line2
+                CType(Host.Control("LabelLine2"), Label).CurrentCaption = m_line2
             End If
         End Set
     End Property
@@ -178,7 +178,7 @@ Public Class ProgressItem
         Set(ByVal value As String)
             m_line3 = value
             If Visible Then
-                CType(Host.Item("LabelLine3"), Label).CurrentCaption = m_line3
+                CType(Host.Control("LabelLine3"), Label).CurrentCaption = m_line3
             End If
         End Set
     End Property
@@ -193,7 +193,7 @@ Public Class ProgressItem
         Set(ByVal value As String)
             m_line4 = value
             If Visible Then
-                CType(Host.Item("LabelLine4"), Label).CurrentCaption = m_line4
+                CType(Host.Control("LabelLine4"), Label).CurrentCaption = m_line4
             End If
         End Set
     End Property
@@ -208,7 +208,7 @@ Public Class ProgressItem
         Set(ByVal value As String)
             m_icon = value
             If Visible Then
-                CType(Host.Item("Icon"), Picture).PictureKey = m_icon
+                CType(Host.Control("Icon"), Picture).PictureKey = m_icon
             End If
         End Set
     End Property
@@ -375,15 +375,15 @@ Public Class ProgressItem
             ' With neither AllowCancel nor any keep-open flag set, both buttons stay as the layout
             ' defines them. Close stays disabled until ShowCloseButton.
             If AllowCancel Then
-                Host.Item("ButtonCancel").Visible = True
-                Host.Item("ButtonCancel").Enabled = True
-                Host.Item("ButtonClose").Enabled = False
-                Host.Item("ButtonClose").Visible = KeepOpenOptions.HasFlag(BackgroundProcessKeepOpenOptions.KeepOpenAfterCancel)
+                Host.Control("ButtonCancel").Visible = True
+                Host.Control("ButtonCancel").Enabled = True
+                Host.Control("ButtonClose").Enabled = False
+                Host.Control("ButtonClose").Visible = KeepOpenOptions.HasFlag(BackgroundProcessKeepOpenOptions.KeepOpenAfterCancel)
             ElseIf KeepOpenForAnyResult Then
-                Host.Item("ButtonClose").Enabled = False
-                Host.Item("ButtonClose").Visible = True
-                Host.Item("ButtonCancel").Enabled = False
-                Host.Item("ButtonCancel").Visible = False
+                Host.Control("ButtonClose").Enabled = False
+                Host.Control("ButtonClose").Visible = True
+                Host.Control("ButtonCancel").Enabled = False
+                Host.Control("ButtonCancel").Visible = False
             End If
         End If
     End Sub
@@ -437,11 +437,11 @@ Public Class ProgressItem
             ' Hiding is allowed only once the Close button is offered.
             Host.AllowHide = True
             If AllowCancel Then
-                Host.Item("ButtonCancel").Visible = True
-                Host.Item("ButtonCancel").Enabled = False ' This cancels any leftover thread
+                Host.Control("ButtonCancel").Visible = True
+                Host.Control("ButtonCancel").Enabled = False ' This cancels any leftover thread
             End If
-            Host.Item("ButtonClose").Enabled = True
-            Host.Item("ButtonClose").Visible = True
+            Host.Control("ButtonClose").Enabled = True
+            Host.Control("ButtonClose").Visible = True
         End If
     End Sub
 
@@ -501,8 +501,8 @@ Public Class ProgressItem
             ' closes. Success or failure is judged only by whether ProgressColor is DarkRed.
             Return (Cancelled AndAlso KeepOpenOptions.HasFlag(BackgroundProcessKeepOpenOptions.KeepOpenAfterCancel)) OrElse
                 (ProgressPercent = 100 AndAlso ((KeepOpenOptions.HasFlag(BackgroundProcessKeepOpenOptions.KeepOpenCompletedSuccess) AndAlso
-                ProgressColor <> Drawing.Color.DarkRed) _
-                OrElse (KeepOpenOptions.HasFlag(BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed) AndAlso ProgressColor = Drawing.Color.DarkRed)))
+                ProgressColor <> System.Drawing.Color.DarkRed) _
+                OrElse (KeepOpenOptions.HasFlag(BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed) AndAlso ProgressColor = System.Drawing.Color.DarkRed)))
         End Get
     End Property
 

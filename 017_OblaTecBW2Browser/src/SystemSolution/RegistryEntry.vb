@@ -58,7 +58,7 @@ Public Class RegistryEntry
         Dim ContentType As String = Properties.Item("RegistryEntry_ContentType").Value
 
         ' The business object can only be picked while the entry is unsaved and of type GUID.
-        Host.Item("InputBusinessObject").Visible = (ContentType = "GUID") AndAlso (Me.ID = 0)
+        Host.Control("InputBusinessObject").Visible = (ContentType = "GUID") AndAlso (Me.ID = 0)
         If ContentType = "GUID" Then
             Dim BusinessObject As String = Properties.Item("Translation_BusinessObject_Guid").Value
             Properties.Item("Translation_BusinessObject_Guid").RequiresValue = True

@@ -1061,7 +1061,7 @@ Public NotInheritable Class Solution
     Private Sub ImportTranslationsViaExcel()
         ' Rows are matched on the ItemGUID column that ExportTranslationsViaExcel writes.
         Dim ei As ExcelImport = New ExcelImport(Me, "ItemGUID")
-        ei.ExcelImportFixedUpload(1, 1, 2)
+        ei.Import(1, 1, 2)
     End Sub
 
     ''' <summary>
@@ -1079,7 +1079,7 @@ Public NotInheritable Class Solution
     Private Sub WizardControlEventHandler(ByVal sender As OblaTec.BW2Browser.Forms.Control, ByVal e As OblaTec.BW2Browser.Forms.ControlEventArg)
         If sender.Name = "ButtonExitWizard" AndAlso e.Name = "Click" Then
             m_WizardCancelled = True
-            CType(sender.Container("ButtonCancel"), Controls.Button).RaiseButtonClicked()
+            CType(sender.Container("ButtonCancel"), Controls.Button).DoClick()
         End If
     End Sub
 
@@ -1154,7 +1154,7 @@ Public NotInheritable Class Solution
 
                 ' The solution's own stream and item row come last in the script.
                 DeleteObject(dbs, Me.ID, "tbw2Streams")
-                Me.PostServerEvent(dbs, ServerEventEnum.SolutionDeleted, Portal.User.ID)
+                Me.PostServerEvent(dbs, ServerEventEnum.DeleteEvent, Portal.User.ID)
                 ' Automatic cache updates are off for this script; the whole cache is reloaded
                 ' once after Execute instead.
                 dbs.AutomaticCacheUpdate = False

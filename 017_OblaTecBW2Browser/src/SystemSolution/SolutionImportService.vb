@@ -69,7 +69,7 @@ Namespace SystemSolution
         ''' Throws only when the installed version compares greater than the package version. An
         ''' equal version passes, and so does a solution that is not installed yet.
         ''' </summary>
-        Public Sub AssertSolutionVersionNewer(ByVal header As SolutionFileHeader, ByVal portal As Portal)
+        Public Sub AssertSolutionVersionNewer(ByVal header As SolutionFileHeader, ByVal portal As OblaTec.BW2Browser.Portal)
             If header Is Nothing OrElse String.IsNullOrEmpty(header.SolutionGuid) Then
                 Throw New ArgumentNullException("header")
             Else
@@ -93,7 +93,7 @@ Namespace SystemSolution
         ''' Lists open sessions (Session_End is NULL) of every other user. This excludes all
         ''' sessions of the current user ID, not just this session.
         ''' </summary>
-        Public Function GetActiveSessions(ByVal portal As Portal) As IEnumerable(Of PendingSession)
+        Public Function GetActiveSessions(ByVal portal As OblaTec.BW2Browser.Portal) As IEnumerable(Of PendingSession)
             Using s As DBScript = portal.CreateDBScript()
                 ' LockCount counts only locks that do not survive session close. These are the
                 ' same locks that CloseActiveSessions deletes.
@@ -115,12 +115,12 @@ Namespace SystemSolution
         ''' and the session ending take effect together. Sessions are ended by Session_ID, so this
         ''' also closes other sessions of the current user, which GetActiveSessions does not list.
         ''' </summary>
-        Public Sub CloseActiveSessions(ByVal portal As Portal)
+        Public Sub CloseActiveSessions(ByVal portal As OblaTec.BW2Browser.Portal)
             Using s As DBScript = portal.CreateDBScript()
                 s.AddBeginTransaction()
                 s.AddCommitAllTransactionsOnExecute()
                 Dim configurationItemID As Long = portal.GetItemIDbyGUID(portal.GUID)
-                portal.PostServerEvent(s, BW2Global.ServerEventEnum.PelriVexEventYouAreKicked, Long.MaxValue, Long.MaxValue, configurationItemID, Long.MaxValue, "Solution upgrade", "")
+                portal.PostServerEvent(s, BW2Global.ServerEventEnum.ImmediateShutdownEvent, Long.MaxValue, Long.MaxValue, configurationItemID, Long.MaxValue, "Solution upgrade", "")
                 s.AddSQL($"DELETE FROM tbw2ItemsLocks WHERE ItemLock_SurviveSessionClose = 0 AND ItemLock_Session_Guid <> {CDBStr(portal.SessionGuid)}")
                 s.AddSQL($"DELETE FROM tbw2LicensesLeases WHERE LicenseLease_Session_Guid <> {CDBStr(portal.SessionGuid)}")
                 s.AddSQL($"UPDATE tbw2Sessions SET Session_End=getdate() WHERE Session_End IS NULL AND Session_ID <> {portal.SessionID}")
@@ -133,7 +133,7 @@ Namespace SystemSolution
         ''' CloseActiveSessions leaves it in place. The returned GUID is the only handle for
         ''' DeleteMaintenanceLock.
         ''' </summary>
-        Public Function CreateMaintenanceLock(ByVal portal As Portal) As String
+        Public Function CreateMaintenanceLock(ByVal portal As OblaTec.BW2Browser.Portal) As String
             Dim lockInstance = Guid.NewGuid().ToString()
 
             Using s As DBScript = portal.CreateDBScript()
@@ -144,14 +144,14 @@ Namespace SystemSolution
                 ' ID and BOID from its result set.
                 s.AddSelect("portalinfo", "SELECT PortalInfo_ID, PortalInfo_BOID FROM tbw2PortalInfo")
                 s.AddSQL($"INSERT INTO tbw2ItemsLocks (ItemLock_InstanceGuid, ItemLock_Item_ID, ItemLock_Item_BOID, ItemLock_Session_Guid, ItemLock_SurviveSessionClose ) VALUES ('{lockInstance}', [{{ResultSet.portalinfo.PortalInfo_ID}}], [{{ResultSet.portalinfo.PortalInfo_BOID}}], {CDBStr(portal.SessionGuid)}, 1)")
-                portal.PostServerEvent(s, BW2Global.ServerEventEnum.PelriVexEventRecoveryMode, Long.MaxValue, Long.MaxValue, configurationItemID, Long.MaxValue, "Solution upgrade", "")
+                portal.PostServerEvent(s, BW2Global.ServerEventEnum.ShuttingDownEvent, Long.MaxValue, Long.MaxValue, configurationItemID, Long.MaxValue, "Solution upgrade", "")
                 s.Execute()
             End Using
 
             Return lockInstance
         End Function
 
-        Public Sub DeleteMaintenanceLock(ByVal portal As Portal,
+        Public Sub DeleteMaintenanceLock(ByVal portal As OblaTec.BW2Browser.Portal,
                                          ByVal lockInstanceGuid As String)
             ' An empty GUID does nothing at all. In that case no lock is removed, the recovery
             ' date is not set and no end-of-recovery event is posted.
@@ -164,7 +164,7 @@ Namespace SystemSolution
                     ' This has no WHERE clause, so every PortalInfo row gets the new recovery
                     ' date.
                     s.AddSQL($"UPDATE tbw2PortalInfo SET PortalInfo_LastRecoveryDate = GETDATE()")
-                    portal.PostServerEvent(s, BW2Global.ServerEventEnum.PelriVexEventRecoveryModeEnded, Long.MaxValue, Long.MaxValue, configurationItemID, Long.MaxValue, "Solution upgrade done", "")
+                    portal.PostServerEvent(s, BW2Global.ServerEventEnum.UpAndRunningEvent, Long.MaxValue, Long.MaxValue, configurationItemID, Long.MaxValue, "Solution upgrade done", "")
                     s.Execute()
                 End Using
             End If
@@ -174,7 +174,7 @@ Namespace SystemSolution
         ''' Only queues the restart job and returns at once. WaitForServerRestartAsync does the
         ''' waiting.
         ''' </summary>
-        Public Sub AddRestartServiceJob(ByVal portal As Portal)
+        Public Sub AddRestartServiceJob(ByVal portal As OblaTec.BW2Browser.Portal)
             Using s As DBScript = portal.CreateDBScript()
                 s.AddBeginTransaction()
                 s.AddCommitAllTransactionsOnExecute()
@@ -183,12 +183,12 @@ Namespace SystemSolution
             End Using
         End Sub
 
-        Public Async Function WaitForServerRestartAsync(ByVal portal As Portal, ByVal ct As Threading.CancellationToken) As Task(Of Boolean)
+        Public Async Function WaitForServerRestartAsync(ByVal portal As OblaTec.BW2Browser.Portal, ByVal ct As Threading.CancellationToken) As Task(Of Boolean)
             Dim configurationItemID As Long = portal.GetItemIDbyGUID(portal.GUID)
             Using s = portal.CreateDBScript()
                 s.AutomaticCacheUpdate = False
                 s.AddBeginTransaction()
-                portal.PostServerEvent(s, BW2Global.ServerEventEnum.PelriVexEventServerRestart, Long.MaxValue, Long.MaxValue, configurationItemID, Long.MaxValue, "Solution upgrade done", "")
+                portal.PostServerEvent(s, BW2Global.ServerEventEnum.ShuttingDownEvent, Long.MaxValue, Long.MaxValue, configurationItemID, Long.MaxValue, "Solution upgrade done", "")
                 s.AddCommitAllTransactionsOnExecute()
                 s.Execute()
             End Using
@@ -202,7 +202,7 @@ Namespace SystemSolution
         ''' Returns True on the first query that succeeds and False only after cancellation. Every
         ''' failure counts as "not up yet", so without cancellation it keeps polling forever.
         ''' </summary>
-        Private Async Function WaitForServerRestart(ByVal portal As Portal, ByVal ct As Threading.CancellationToken) As Task(Of Boolean)
+        Private Async Function WaitForServerRestart(ByVal portal As OblaTec.BW2Browser.Portal, ByVal ct As Threading.CancellationToken) As Task(Of Boolean)
             Do While True
                 If ct.IsCancellationRequested Then
                     Exit Do

@@ -60,10 +60,10 @@ Namespace SystemSolution
                                              Host("ActivatePasskeyButton").Enabled = False
                                              Host("DeletePasskeyButton").Enabled = True
                                          Catch ex As NotSupportedException
-                                             Portal.Trace.Log(ex.Message)
+                                             Portal.Trace.Log(ex.Message, Me)
                                              Throw New Nortavex.LocalizableException("WinHelloNotSupportedError")
                                          Catch ex As Exception
-                                             Portal.Trace.Log(ex.Message)
+                                             Portal.Trace.Log(ex.Message, Me)
                                              Throw New Nortavex.LocalizableException("UnableRegisterWindowsHello")
                                          End Try
                                      End Function) _
@@ -84,7 +84,7 @@ Namespace SystemSolution
                                 Host("ActivatePasskeyButton").Enabled = True
                                 Host("DeletePasskeyButton").Enabled = False
                             Catch ex As Exception
-                                Portal.Trace.Log(ex.Message)
+                                Portal.Trace.Log(ex.Message, Me)
                                 Throw New Nortavex.LocalizableException("UnableUnRegisterWindowsHello")
                             End Try
                     End Select
@@ -204,7 +204,7 @@ Namespace SystemSolution
                 dbs.AddCommitAllTransactionsOnExecute()
                 SavePasswordToDBScript(dbs, UserID.ToString, NewPassword, ChangePasswordForAnotherUser)
 
-                Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.PasswordChanged, UserID, Portal.GetItemBOID(UserID), Portal.User.ID, Long.MaxValue, "", "")
+                Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.AsyncNotificationEvent, UserID, Portal.GetItemBOID(UserID), Portal.User.ID, Long.MaxValue, "", "")
 
                 dbs.Execute()
             End Using
@@ -293,7 +293,7 @@ Namespace SystemSolution
                 Dim l = 12
 
                 Try
-                    l = Integer.Parse(Portal.CurrentInstance.RegistryEntry("e16fdb2e-608a-4259-98f8-d2ddc511e5fd"))
+                    l = Integer.Parse(Global.OblaTec.BW2Browser.Portal.CurrentInstance.RegistryEntry("e16fdb2e-608a-4259-98f8-d2ddc511e5fd"))
                 Catch ex As Exception
                     l = 12
                 End Try
@@ -307,7 +307,7 @@ Namespace SystemSolution
                 Dim l = 8
 
                 Try
-                    l = Integer.Parse(Portal.CurrentInstance.RegistryEntry("fa218bd1-4757-48e7-8cd5-21c80c2467cb"))
+                    l = Integer.Parse(Global.OblaTec.BW2Browser.Portal.CurrentInstance.RegistryEntry("fa218bd1-4757-48e7-8cd5-21c80c2467cb"))
                 Catch ex As Exception
                     l = 8
                 End Try

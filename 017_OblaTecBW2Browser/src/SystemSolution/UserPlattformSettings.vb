@@ -16,7 +16,7 @@ Public Class UserPlattformSettings
 	Inherits BusinessItem
 
 	Private WithEvents m_app As Application
-	Private WithEvents m_port As Portal
+	Private WithEvents m_port As OblaTec.BW2Browser.Portal
 	Private NeedsRefresh As Boolean = False
 	Private Shared ts As New System.Diagnostics.TraceSource("LegacyTraceSource")
 	Public Event BeforeSaveSettings()
@@ -44,7 +44,7 @@ Public Class UserPlattformSettings
 				SuppressPropertyChanged = True
 				settingProp.Value = EMailIntegration.IsRegisteredMailClient()
 			Catch ex As Exception
-				Portal.Trace.Log("Email integration cannot be retrieved. Control is disabled. Check NortavexProtocolsHandler log.")
+				Portal.Trace.Log("Email integration cannot be retrieved. Control is disabled. Check NortavexProtocolsHandler log.", Me)
 				settingProp.ReadOnly = True
 			Finally
 				SuppressPropertyChanged = oldSuppressPropertyChanged
@@ -57,7 +57,7 @@ Public Class UserPlattformSettings
 			Try
 				settingProp.Value = EMailIntegration.IsRegisteredPrimeRef()
 			Catch ex As Exception
-				Portal.Trace.Log("Prime refernce integration cannot be retrieved. Control is disabled. Check NortavexProtocolsHandler log.")
+				Portal.Trace.Log("Prime refernce integration cannot be retrieved. Control is disabled. Check NortavexProtocolsHandler log.", Me)
 				settingProp.ReadOnly = True
 			End Try
 		End If
@@ -71,7 +71,7 @@ Public Class UserPlattformSettings
 				SuppressPropertyChanged = True
 				settingProp.Value = EMailIntegration.IsRegisteredAppointmentClient()
 			Catch ex As Exception
-				Portal.Trace.Log("Appointment integration cannot be retrieved. Control is disabled. Check NortavexProtocolsHandler log.")
+				Portal.Trace.Log("Appointment integration cannot be retrieved. Control is disabled. Check NortavexProtocolsHandler log.", Me)
 				settingProp.ReadOnly = True
 			Finally
 				SuppressPropertyChanged = oldSuppressPropertyChanged
@@ -239,7 +239,7 @@ Public Class UserPlattformSettings
 						End If
 						' Called after Synchronize, so the cache update happens after its rows are
 						' written.
-						Portal.UpdateCache(Nothing, Portal.Cache.MaxVersion)
+						Portal.UpdateCache(CType(Nothing, IProgressBarProvider), Portal.Cache.MaxVersion)
 						Dim bi As BusinessItem = CreateItem(Translation_BusinessObject_Guid)
 						If Not bi.Properties.Exists("Runtime_Folder_ID") Then
 							bi.Properties.Add("Runtime_Folder_ID", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)

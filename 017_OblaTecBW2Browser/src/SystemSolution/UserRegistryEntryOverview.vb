@@ -16,10 +16,10 @@ Public Class UserRegistryEntryOverview
     ''' Adds DisplayValue and DisplayIcon once, then fills them for every row. Reads the value
     ''' column if the table has one, otherwise reads the cache.
     ''' </summary>
-    Public Shared Sub TranslateDisplayValue(ByVal portal As Portal, ByVal t As Tools.Table)
+    Public Shared Sub TranslateDisplayValue(ByVal portal As OblaTec.BW2Browser.Portal, ByVal t As Tools.Table)
         If Not t.Columns("DisplayValue") Then
-            t.Columns.Add("DisplayValue", BW2Global.DataTypeEnum.String)
-            t.Columns.Add("DisplayIcon", BW2Global.DataTypeEnum.String)
+            t.Columns.Add("DisplayValue", BW2Global.DataTypeEnum.tString)
+            t.Columns.Add("DisplayIcon", BW2Global.DataTypeEnum.tString)
         End If
 
         For i As Integer = 0 To t.RowCount - 1

@@ -34,49 +34,49 @@ Namespace Tools
         Default Public Property Value(ByVal rowix As Integer) As Object
             Get
                 Select Case DataType
-                    Case DataTypeEnum.String, DataTypeEnum.UniqueIdentifier
+                    Case DataTypeEnum.tString, DataTypeEnum.tUniqueID
                         Return Storage.Strings(rowix)
-                    Case DataTypeEnum.[Long]
+                    Case DataTypeEnum.tLong
                         Return Storage.Longs(rowix)
-                    Case DataTypeEnum.Integer
+                    Case DataTypeEnum.tInteger
                         Return Storage.Integers(rowix)
-                    Case DataTypeEnum.Short
+                    Case DataTypeEnum.tShort
                         Return Storage.Shorts(rowix)
-                    Case DataTypeEnum.Byte
+                    Case DataTypeEnum.tByte
                         Return Storage.Bytes(rowix)
-                    Case DataTypeEnum.Boolean
+                    Case DataTypeEnum.tBoolean
                         Return Storage.Booleans(rowix)
-                    Case DataTypeEnum.Double
+                    Case DataTypeEnum.tDouble
                         Return Storage.Doubles(rowix)
-                    Case DataTypeEnum.Decimal
+                    Case DataTypeEnum.tDecimal
                         Return Storage.Decimals(rowix)
-                    Case DataTypeEnum.DateTime
+                    Case DataTypeEnum.tDate
                         Return Storage.Dates(rowix)
-                    Case DataTypeEnum.ByteArray
+                    Case DataTypeEnum.tByteArray
                         Return Storage.ByteArrays(rowix)
                 End Select
             End Get
             Set(ByVal value As Object)
                 Select Case Me.DataType
-                    Case DataTypeEnum.String, DataTypeEnum.UniqueIdentifier
+                    Case DataTypeEnum.tString, DataTypeEnum.tUniqueID
                         Storage.Strings(rowix) = value
-                    Case DataTypeEnum.[Long]
+                    Case DataTypeEnum.tLong
                         Storage.Longs(rowix) = value
-                    Case DataTypeEnum.Integer
+                    Case DataTypeEnum.tInteger
                         Storage.Integers(rowix) = value
-                    Case DataTypeEnum.Short
+                    Case DataTypeEnum.tShort
                         Storage.Shorts(rowix) = value
-                    Case DataTypeEnum.Byte
+                    Case DataTypeEnum.tByte
                         Storage.Bytes(rowix) = value
-                    Case DataTypeEnum.Boolean
+                    Case DataTypeEnum.tBoolean
                         Storage.Booleans(rowix) = value
-                    Case DataTypeEnum.Double
+                    Case DataTypeEnum.tDouble
                         Storage.Doubles(rowix) = value
-                    Case DataTypeEnum.Decimal
+                    Case DataTypeEnum.tDecimal
                         Storage.Decimals(rowix) = value
-                    Case DataTypeEnum.DateTime
+                    Case DataTypeEnum.tDate
                         Storage.Dates(rowix) = value
-                    Case DataTypeEnum.ByteArray
+                    Case DataTypeEnum.tByteArray
                         Storage.ByteArrays(rowix) = value
                 End Select
             End Set
@@ -89,25 +89,25 @@ Namespace Tools
         Public Sub SetCapacity(ByVal Value As Integer)
             Select Case Me.DataType
 
-                Case DataTypeEnum.String, DataTypeEnum.UniqueIdentifier
+                Case DataTypeEnum.tString, DataTypeEnum.tUniqueID
                     ReDim Preserve Storage.Strings(Value - 1)
-                Case DataTypeEnum.Long
+                Case DataTypeEnum.tLong
                     ReDim Preserve Storage.Longs(Value - 1)
-                Case DataTypeEnum.Integer
+                Case DataTypeEnum.tInteger
                     ReDim Preserve Storage.Integers(Value - 1)
-                Case DataTypeEnum.Short
+                Case DataTypeEnum.tShort
                     ReDim Preserve Storage.Shorts(Value - 1)
-                Case DataTypeEnum.Byte
+                Case DataTypeEnum.tByte
                     ReDim Preserve Storage.Bytes(Value - 1)
-                Case DataTypeEnum.Boolean
+                Case DataTypeEnum.tBoolean
                     ReDim Preserve Storage.Booleans(Value - 1)
-                Case DataTypeEnum.Double
+                Case DataTypeEnum.tDouble
                     ReDim Preserve Storage.Doubles(Value - 1)
-                Case DataTypeEnum.Decimal
+                Case DataTypeEnum.tDecimal
                     ReDim Preserve Storage.Decimals(Value - 1)
-                Case DataTypeEnum.DateTime
+                Case DataTypeEnum.tDate
                     ReDim Preserve Storage.Dates(Value - 1)
-                Case DataTypeEnum.ByteArray
+                Case DataTypeEnum.tByteArray
                     ReDim Preserve Storage.ByteArrays(Value - 1)
             End Select
 

@@ -79,7 +79,7 @@ Namespace Tools
 			End Get
 		End Property
 
-		Public Overloads Function Add(ByVal Name As String, ByVal DataType As DataTypeEnum) As Column
+		Public Overloads Function Add(ByVal Name As String, Optional ByVal DataType As DataTypeEnum = DataTypeEnum.tString) As Column
 			Dim t As TableStructure = m_Table.m_T
 
 			If m_HT.ContainsKey(Name) Then
@@ -94,7 +94,7 @@ Namespace Tools
 
 			' Columns of UniqueIdentifier type or named "..._id" or "..._boid" become ID columns,
 			' which is what AddRelated requires of a parent unless the parent is a String column.
-			If (DataType = DataTypeEnum.UniqueIdentifier OrElse Name.EndsWith("_id", StringComparison.InvariantCultureIgnoreCase) OrElse Name.EndsWith("_boid", StringComparison.InvariantCultureIgnoreCase)) Then t.Columns(t.ColumnCount).IDColumn = True
+			If (DataType = DataTypeEnum.tUniqueID OrElse Name.EndsWith("_id", StringComparison.InvariantCultureIgnoreCase) OrElse Name.EndsWith("_boid", StringComparison.InvariantCultureIgnoreCase)) Then t.Columns(t.ColumnCount).IDColumn = True
 
 
 			t.Columns(t.ColumnCount).Name = Name
@@ -112,7 +112,7 @@ Namespace Tools
 			Return ret
 		End Function
 
-		Public Function AddRelated(ByVal Name As String, ByVal Parent As String, ByVal TranslateFormat As String, ByVal Translation As String, ByVal Portal As Portal, Optional ByVal FullTranslateStatement As String = "", Optional ByVal DataType As DataTypeEnum = DataTypeEnum.String) As Column
+		Public Function AddRelated(ByVal Name As String, ByVal Parent As String, ByVal TranslateFormat As String, ByVal Translation As String, ByVal Portal As Portal, Optional ByVal FullTranslateStatement As String = "", Optional ByVal DataType As DataTypeEnum = DataTypeEnum.tString) As Column
 			Dim t As TableStructure = m_Table.m_T
 
 			If m_HT.ContainsKey(Name) Then Throw New Exception("a column with this name already exists !")
@@ -121,7 +121,7 @@ Namespace Tools
 			m_widths = Nothing
 			Dim parix As Integer = m_HT(Parent).Index
 			' The parent must be an ID column or a String column.
-			If Not t.Columns(parix).IDColumn AndAlso t.Columns(parix).DataType <> DataTypeEnum.String Then Throw New Exception("Parent is not an IDColumn")
+			If Not t.Columns(parix).IDColumn AndAlso t.Columns(parix).DataType <> DataTypeEnum.tString Then Throw New Exception("Parent is not an IDColumn")
 			If t.ColumnCount >= t.Columns.Length Then ReDim Preserve t.Columns(t.Columns.GetUpperBound(0) + 10)
 			t.Columns(t.ColumnCount).Name = Name
 			t.Columns(t.ColumnCount).DataType = DataType
@@ -154,14 +154,14 @@ Namespace Tools
 			Return ret
 		End Function
 
-		Public Sub RefreshRelated(ByVal Name As String, ByVal Parent As String, ByVal ColumnIndex As Integer, ByVal TranslateFormat As String, ByVal Translation As String, ByVal Portal As Portal, Optional ByVal FullTranslateStatement As String = "", Optional ByVal DataType As DataTypeEnum = DataTypeEnum.String)
+		Public Sub RefreshRelated(ByVal Name As String, ByVal Parent As String, ByVal ColumnIndex As Integer, ByVal TranslateFormat As String, ByVal Translation As String, ByVal Portal As Portal, Optional ByVal FullTranslateStatement As String = "", Optional ByVal DataType As DataTypeEnum = DataTypeEnum.tString)
 			m_widths = Nothing
 			Dim t As TableStructure = m_Table.m_T
 
 			If Not m_HT.ContainsKey(Parent) Then Throw New Exception("the parentcolumn doesn't exist !")
 			If Portal Is Nothing Then Throw New ArgumentNullException("Portals")
 			Dim parix As Integer = m_HT(Parent).Index
-			If Not t.Columns(parix).IDColumn AndAlso t.Columns(parix).DataType <> DataTypeEnum.String Then Throw New Exception("Parent is not an IDColumn")
+			If Not t.Columns(parix).IDColumn AndAlso t.Columns(parix).DataType <> DataTypeEnum.tString Then Throw New Exception("Parent is not an IDColumn")
 			' Reuses an existing slot. DataType and the m_HT key are left as they were.
 			If ColumnIndex < 0 OrElse ColumnIndex > t.ColumnCount Then Throw New Exception("Index out of range")
 
@@ -198,7 +198,7 @@ Namespace Tools
 				Dim parix As Integer = m_HT(Parent).Index
 				t = m_Table.m_T
 				If t.Columns(parix).ChildCount > 0 Then
-					If Not t.Columns(parix).IDColumn AndAlso t.Columns(parix).DataType <> DataTypeEnum.String Then Throw New Exception("Parent is not an IDColumn")
+					If Not t.Columns(parix).IDColumn AndAlso t.Columns(parix).DataType <> DataTypeEnum.tString Then Throw New Exception("Parent is not an IDColumn")
 					If ColumnIndex < 0 OrElse ColumnIndex > t.ColumnCount Then Throw New Exception("Index out of range")
 					For i As Integer = 0 To t.Columns(parix).ChildCount - 1
 						If t.Columns(parix).Children(i) = LastColumnIndex Then
@@ -322,17 +322,17 @@ Namespace Tools
 		''' </summary>
 		Private Function GetColumnWidth(ByVal ix As Integer) As Integer
 			Select Case m_Table.m_T.Columns(ix).DataType
-				Case DataTypeEnum.Boolean
+				Case DataTypeEnum.tBoolean
 					Return 5
-				Case DataTypeEnum.DateTime
+				Case DataTypeEnum.tDate
 					Return 20
-				Case DataTypeEnum.Double, DataTypeEnum.Decimal
+				Case DataTypeEnum.tDouble, DataTypeEnum.tDecimal
 					Return -16
-				Case DataTypeEnum.Long, DataTypeEnum.Integer, DataTypeEnum.Short
+				Case DataTypeEnum.tLong, DataTypeEnum.tInteger, DataTypeEnum.tShort
 					Return -13
-				Case DataTypeEnum.UniqueIdentifier
+				Case DataTypeEnum.tUniqueID
 					Return 36
-				Case DataTypeEnum.String
+				Case DataTypeEnum.tString
 					Return 36
 				Case Else
 					Return 10

@@ -30,7 +30,7 @@ Namespace Tools
                         ' here after the second full chunk.
                         Using s As DBScript = p.CreateDBScript()
                             s.AutomaticCacheUpdate = False
-                            p.PostServerEventEx(s, ServerEventEnum.DataExchange, Nothing, Nothing, Long.MaxValue, notificationDestinationId, "", key)
+                            p.PostServerEventEx(s, ServerEventEnum.UpdateEvent, Nothing, Nothing, Long.MaxValue, notificationDestinationId, "", key)
                             s.Execute()
                         End Using
                     End If
@@ -50,7 +50,7 @@ Namespace Tools
                         ' The notification is queued in the same script, so it is posted in the
                         ' same execution as the write.
                         If notificationDestinationId <> 0 AndAlso Buffer.Length < bufferSize Then
-                            p.PostServerEventEx(s, ServerEventEnum.DataExchange, Nothing, Nothing, Long.MaxValue, notificationDestinationId, "", key)
+                            p.PostServerEventEx(s, ServerEventEnum.UpdateEvent, Nothing, Nothing, Long.MaxValue, notificationDestinationId, "", key)
                         End If
 
                         ' The new row's id is kept so later chunks append to the same row.
@@ -60,7 +60,7 @@ Namespace Tools
                         ' value.
                         s.AddSQL("UPDATE terpDataExchange SET DataExchange_Data.Write(@1, NULL, 0) WHERE DataExchange_ID = @2", Buffer, ObjId)
                         If notificationDestinationId <> 0 AndAlso Buffer.Length < bufferSize Then
-                            p.PostServerEventEx(s, ServerEventEnum.DataExchange, Nothing, Nothing, Long.MaxValue, notificationDestinationId, "", key)
+                            p.PostServerEventEx(s, ServerEventEnum.UpdateEvent, Nothing, Nothing, Long.MaxValue, notificationDestinationId, "", key)
                         End If
                         s.Execute()
                     End If

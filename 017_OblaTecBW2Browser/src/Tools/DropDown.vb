@@ -464,7 +464,7 @@ __Exit:
          If m_Draw Is Nothing = False Then
             m_Draw.StartSession(g, New Point(0, 0), ClipRectangle.Size)
             r = New Rectangle(New Point(0, 0), Box.Size)
-            Skin.ControlSkin.DrawBorder(m_Draw, r, OblaTec.BW2Browser.Skin.ControlState.None, OblaTec.BW2Browser.Skin.BorderStyle.BorderSingle)
+            Skin.ControlSkin.DrawBorder(m_Draw, r, OblaTec.BW2Browser.Skin.ControlState.Normal, OblaTec.BW2Browser.Skin.BorderStyle.BorderSingle)
             m_Draw.EndSession()
             MyBase.BoxOnPaint(g, ClipRectangle)
          End If

@@ -309,9 +309,9 @@ Tryagain:
     ''' still ask for elevation.
     ''' </summary>
     Public Shared Function IsAdmin() As Boolean
-        Dim Id As Security.Principal.WindowsIdentity = Security.Principal.WindowsIdentity.GetCurrent()
-        Dim Principal As Security.Principal.WindowsPrincipal = New Security.Principal.WindowsPrincipal(Id)
-        Return Principal.IsInRole(Security.Principal.WindowsBuiltInRole.Administrator)
+        Dim Id As System.Security.Principal.WindowsIdentity = System.Security.Principal.WindowsIdentity.GetCurrent()
+        Dim Principal As System.Security.Principal.WindowsPrincipal = New System.Security.Principal.WindowsPrincipal(Id)
+        Return Principal.IsInRole(System.Security.Principal.WindowsBuiltInRole.Administrator)
     End Function
 
     ''' <summary>

@@ -16,9 +16,9 @@ Namespace Tools
             ' accept any operator.
             If ColumnIndex <> -1 Then
                 Select Case m_Table.m_T.Columns(ColumnIndex).DataType
-                    Case BW2Global.DataTypeEnum.Boolean, BW2Global.DataTypeEnum.Date
+                    Case BW2Global.DataTypeEnum.tBoolean, BW2Global.DataTypeEnum.tDate
                         If Not [Operator] = FilterOperator.equal Then Exit Sub
-                    Case BW2Global.DataTypeEnum.Decimal, BW2Global.DataTypeEnum.Double, BW2Global.DataTypeEnum.Int16, BW2Global.DataTypeEnum.Int32, BW2Global.DataTypeEnum.Int64, BW2Global.DataTypeEnum.String
+                    Case BW2Global.DataTypeEnum.tDecimal, BW2Global.DataTypeEnum.tDouble, BW2Global.DataTypeEnum.tShort, BW2Global.DataTypeEnum.tInteger, BW2Global.DataTypeEnum.tLong, BW2Global.DataTypeEnum.tString
                         If [Operator] <> FilterOperator.likebegin AndAlso [Operator] <> FilterOperator.likemid AndAlso [Operator] <> FilterOperator.likeend Then Exit Sub
                 End Select
             End If

@@ -285,7 +285,7 @@ Public Class FormattedTextConverter
 		If IsCopyPaste Then
 
 			For i As Integer = 0 To bw2tags.Count - 1
-				Dim tagName As String = bw2tags(i).Groups("tagName").Value.ToLower(Globalization.CultureInfo.InvariantCulture)
+				Dim tagName As String = bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture)
 				' nParagraph counts paragraph ends: each br, each <p/> and each </p> or </li>. For
 				' <p>a</p><p>b</p> it is 2, and the second paragraph counts as last once
 				' cntEmptyBR reaches 1.
@@ -295,7 +295,7 @@ Public Class FormattedTextConverter
 			Next
 		End If
 		For i As Integer = 0 To bw2tags.Count - 1
-			If Not IsCopyPaste AndAlso bw2tags(i).Groups("tagName").Value.ToLower(Globalization.CultureInfo.InvariantCulture) = "bw2html" AndAlso bw2tags(i).Groups("tagClose").Value = "" AndAlso bw2tags(i).Value.IndexOf("language") >= 0 Then
+			If Not IsCopyPaste AndAlso bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture) = "bw2html" AndAlso bw2tags(i).Groups("tagClose").Value = "" AndAlso bw2tags(i).Value.IndexOf("language") >= 0 Then
 				' The language is the text between the first quote after "language" and the next
 				' quote, so language="it" yields it.
 				Dim start As Integer = bw2tags(i).Value.IndexOf("""", bw2tags(i).Value.IndexOf("language")) + 1
@@ -303,7 +303,7 @@ Public Class FormattedTextConverter
 				Language = bw2tags(i).Value.Substring(start, length)
 			End If
 
-			If bw2tags(i).Groups("tagName").Value.ToLower(Globalization.CultureInfo.InvariantCulture) = "br" Then
+			If bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture) = "br" Then
 				Dim tmpCursor As Integer = rtb.TextLength
 				If IsCopyPaste Then tmpCursor = rtb.SelectionStart + rtb.SelectionLength
 				rtb.Select(tmpCursor, 0)
@@ -319,9 +319,9 @@ Public Class FormattedTextConverter
 					If usedStyles IsNot Nothing Then
 						' The Value of the repeated attValue group is its last capture. With
 						' several attributes, only the last value is looked up as the class.
-						Dim pstyle As Style = usedStyles.GetStyle(bw2tags(i).Groups("tagName").Value.ToLower(Globalization.CultureInfo.InvariantCulture), bw2tags(i).Groups("attValue").Value.ToLower(Globalization.CultureInfo.InvariantCulture))
-						If pstyle Is Nothing Then pstyle = usedStyles.GetStyle("", bw2tags(i).Groups("attValue").Value.ToLower(Globalization.CultureInfo.InvariantCulture))
-						Dim s As New KeyValuePair(Of String, Style)(bw2tags(i).Groups("tagName").Value.ToLower(Globalization.CultureInfo.InvariantCulture), pstyle)
+						Dim pstyle As Style = usedStyles.GetStyle(bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture), bw2tags(i).Groups("attValue").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture))
+						If pstyle Is Nothing Then pstyle = usedStyles.GetStyle("", bw2tags(i).Groups("attValue").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture))
+						Dim s As New KeyValuePair(Of String, Style)(bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture), pstyle)
 						If s.Key = "ul" Then IsList = True
 						If IsCopyPaste Then
 							If s.Key = "p" OrElse s.Key = "li" Then
@@ -351,7 +351,7 @@ Public Class FormattedTextConverter
 						tagsStyles.Push(s)
 					End If
 				Else
-					If bw2tags(i).Groups("tagName").Value.ToLower(Globalization.CultureInfo.InvariantCulture) = "ul" Then IsList = False
+					If bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture) = "ul" Then IsList = False
 					tagsStyles.Pop()
 				End If
 			End If
@@ -419,11 +419,11 @@ Public Class FormattedTextConverter
 		rtcHtml = Regex.Replace(rtcHtml, "\<img[^\>]*\>", "")
 		Dim bw2tags As MatchCollection = Regex.Matches(rtcHtml, "\<(?<tagClose>/)?(?<tagName>[a-zA-Z0-9]+)(?:\s+(?<attName>[a-zA-Z]+)\s*=\s*""(?<attValue>[^""]*)"")*(?<emptyTag>/)?\>")
 		For i As Integer = 0 To bw2tags.Count - 1
-			If bw2tags(i).Groups("tagName").Value.ToLower(Globalization.CultureInfo.InvariantCulture) = "br" Then
+			If bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture) = "br" Then
 				noFormattedText &= vbCrLf
 			Else
 				If bw2tags(i).Groups("tagClose").Value = "" OrElse tagsStyles.Count = 0 Then
-					Dim tagName As String = bw2tags(i).Groups("tagName").Value.ToLower(Globalization.CultureInfo.InvariantCulture)
+					Dim tagName As String = bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture)
 					' A p or li opens a new line only after some text exists, so the result never
 					' starts with a blank line. Images are removed entirely.
 					If noFormattedText <> "" Then

@@ -22,7 +22,7 @@ Namespace Tools
         Dim m_ParentColumn As String
         Dim m_OrderColumn As String
         Private m_BOIDColumn As String
-        Dim m_OrderStyle As LevelOrder.OrderStyle = LevelOrder.OrderStyle.CalculateOrder
+        Dim m_OrderStyle As TableUtilities.LevelOrder.OrderStyle = TableUtilities.LevelOrder.OrderStyle.CalculateOrder
         Dim m_UpdateTableName As String
         Dim m_UpdateIDColumn As String
         Dim m_UpdateParentColumn As String
@@ -105,11 +105,11 @@ Namespace Tools
             End Get
         End Property
 
-        Public Property OrderStyle As LevelOrder.OrderStyle
+        Public Property OrderStyle As TableUtilities.LevelOrder.OrderStyle
             Get
                 Return Me.m_OrderStyle
             End Get
-            Set(ByVal value As LevelOrder.OrderStyle)
+            Set(ByVal value As TableUtilities.LevelOrder.OrderStyle)
                 Me.m_OrderStyle = value
             End Set
         End Property
@@ -702,20 +702,20 @@ Namespace Tools
             Dim OrderColumn As String = m_OrderColumn
             If OrderColumn = "" Then Exit Sub
             'Change order column type to calculate order to reset
-            Dim TmpOrderStyle As LevelOrder.OrderStyle = Me.m_OrderStyle
+            Dim TmpOrderStyle As TableUtilities.LevelOrder.OrderStyle = Me.m_OrderStyle
             ' Order column types listed in the first Case force full renumbering, currency and
             ' variant keep the configured style, and every other type uses midpoint ordering. A
             ' configured ResetOrder, or a failed column check, always renumbers.
-            If TmpOrderStyle = LevelOrder.OrderStyle.CalculateOrder AndAlso m_Table.Columns(OrderColumn) Then
+            If TmpOrderStyle = TableUtilities.LevelOrder.OrderStyle.CalculateOrder AndAlso m_Table.Columns(OrderColumn) Then
                 Select Case m_Table.Columns.Column(OrderColumn).DataType
-                    Case DataTypeEnum.adBoolean, DataTypeEnum.adChar, DataTypeEnum.adVarChar, DataTypeEnum.adString, DataTypeEnum.adWChar, DataTypeEnum.adChapter, DataTypeEnum.adNumeric
-                        TmpOrderStyle = LevelOrder.OrderStyle.ResetOrder
-                    Case DataTypeEnum.adCurrency, DataTypeEnum.adVariant
+                    Case DataTypeEnum.tBoolean, DataTypeEnum.tString, DataTypeEnum.tString, DataTypeEnum.tString, DataTypeEnum.tString, DataTypeEnum.tUniqueID, DataTypeEnum.tDecimal
+                        TmpOrderStyle = TableUtilities.LevelOrder.OrderStyle.ResetOrder
+                    Case DataTypeEnum.tDecimal, DataTypeEnum.tDouble
                     Case Else
-                        TmpOrderStyle = LevelOrder.OrderStyle.CalculateOrder
+                        TmpOrderStyle = TableUtilities.LevelOrder.OrderStyle.CalculateOrder
                 End Select
             Else
-                TmpOrderStyle = LevelOrder.OrderStyle.ResetOrder
+                TmpOrderStyle = TableUtilities.LevelOrder.OrderStyle.ResetOrder
             End If
 
             'check if target id is here (no inheritance involved)
@@ -724,7 +724,7 @@ Namespace Tools
             ' whole level is renumbered.
             If TargetIndex < 0 Then
                 'target not in list (animation scroll)
-                TmpOrderStyle = LevelOrder.OrderStyle.ResetOrder
+                TmpOrderStyle = TableUtilities.LevelOrder.OrderStyle.ResetOrder
             ElseIf DropIntention = DropIntention.DropAfter OrElse DropIntention = DropIntention.DropBefore Then
                 'check if it is a shift - no need for order handling
                 If Me.GetParentID(SourceID) = GetParentID(TargetID) Then
@@ -750,9 +750,9 @@ Namespace Tools
             End If
 
             Select Case TmpOrderStyle
-                Case LevelOrder.OrderStyle.ResetOrder
+                Case TableUtilities.LevelOrder.OrderStyle.ResetOrder
                     Me.RecalculateOrder(DBS, SourceID, TargetID, DropIntention)
-                Case LevelOrder.OrderStyle.CalculateOrder
+                Case TableUtilities.LevelOrder.OrderStyle.CalculateOrder
                     Dim OrderTable = Me.GetOrderTable(SourceID)
                     Dim OrderIDColumn = Me.GetOrderIDColumn(SourceID)
 

@@ -205,7 +205,7 @@ Namespace Tools
 		''' The provider is created and started on first access. Its ExtraWaitTime is set to 500
 		''' before Start.
 		''' </summary>
-		Public ReadOnly Property AsyncGetTableProvider() As AsyncGetTableProvider Implements IAsyncGetTableConsumer.AsyncGetTableProvider
+		Public ReadOnly Property AsyncGetTableProvider() As AsyncGetTableProvider
 			<DebuggerStepThrough()> Get
 				If m_bgGetter Is Nothing Then
 					m_bgGetter = New AsyncGetTableProvider(Portal.CurrentInstance)

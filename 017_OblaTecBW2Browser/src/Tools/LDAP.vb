@@ -133,9 +133,9 @@ Class LDAP
 
     Dim table As Table = New Table()
 
-    table.Columns.Add("UserName", BW2Global.DataTypeEnum.String)
-    table.Columns.Add("UserPrincipalName", BW2Global.DataTypeEnum.String)
-    table.Columns.Add("UserGuid", BW2Global.DataTypeEnum.String)
+    table.Columns.Add("UserName", BW2Global.DataTypeEnum.tString)
+    table.Columns.Add("UserPrincipalName", BW2Global.DataTypeEnum.tString)
+    table.Columns.Add("UserGuid", BW2Global.DataTypeEnum.tString)
 
     If mappings.Count > 0 Then
       table.Rows.Add(mappings.Count)

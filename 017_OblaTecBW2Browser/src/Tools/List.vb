@@ -273,37 +273,37 @@ Namespace Tools
                 End If
                 If Not m_Items(ctr).Separator Then
                     If Not m_Items(ctr).Enabled Then
-                        State = State Or Skin.ControlState.Disabled
+                        State = State Or OblaTec.BW2Browser.Skin.ControlState.Disabled
                     Else
-                        State = State And (Not Skin.ControlState.Disabled)
+                        State = State And (Not OblaTec.BW2Browser.Skin.ControlState.Disabled)
                     End If
                     If m_DrawingStyle = DrawingStyle.IconAndTextList Then
                         If ctr = m_MouseOverIndex AndAlso m_Items(ctr).Enabled Then
-                            State = State Or Skin.ControlState.Hover
+                            State = State Or OblaTec.BW2Browser.Skin.ControlState.Hover
                         Else
-                            State = State And (Not Skin.ControlState.Hover)
+                            State = State And (Not OblaTec.BW2Browser.Skin.ControlState.Hover)
                         End If
                         If ctr = m_SelectedIndex Then
                             ' In IconAndTextList the Enabled skin flag marks the selected row.
                             ' ImageList rows only get hover, never a selection highlight.
-                            State = State Or Skin.ControlState.Enabled
+                            State = State Or OblaTec.BW2Browser.Skin.ControlState.Enabled
                         Else
-                            State = State And (Not Skin.ControlState.Enabled)
+                            State = State And (Not OblaTec.BW2Browser.Skin.ControlState.Enabled)
                         End If
                     End If
                     If m_DrawingStyle = DrawingStyle.ImageList Then
                         If ctr = m_MouseOverIndex AndAlso m_Items(ctr).Enabled Then
-                            State = State Or Skin.ControlState.Hover
+                            State = State Or OblaTec.BW2Browser.Skin.ControlState.Hover
                         Else
-                            State = State And (Not Skin.ControlState.Hover)
+                            State = State And (Not OblaTec.BW2Browser.Skin.ControlState.Hover)
                         End If
                     End If
                     Me.Skin.ControlSkin.DrawListBoxElement(Draw, New Drawing.Rectangle(m_LeftBorder, cy + 1, Me.Size.Width - m_LeftBorder - m_RightBorder + (-(m_ScrollV.Visible)) * m_ScrollV.Size.Width, m_RowHeight - 1), State)
                     If m_Items.Type = ListItems.ListItemsType.MultiSelect Then
                         If m_Items(ctr).Selected Then
-                            Me.Skin.ControlSkin.DrawImage(Draw, New Drawing.Rectangle(1, cy, Me.Size.Width, m_RowHeight), m_PicTrueKey, State, New Skin.IconInfo(Skin.IconAlignment.Left, Skin.IconAlignment.Center))
+                            Me.Skin.ControlSkin.DrawImage(Draw, New Drawing.Rectangle(1, cy, Me.Size.Width, m_RowHeight), m_PicTrueKey, State, New Skin.IconInfo(OblaTec.BW2Browser.Skin.IconAlignment.Left, OblaTec.BW2Browser.Skin.IconAlignment.Center))
                         Else
-                            Me.Skin.ControlSkin.DrawImage(Draw, New Drawing.Rectangle(1, cy, Me.Size.Width, m_RowHeight), m_PicFalseKey, State, New Skin.IconInfo(Skin.IconAlignment.Left, Skin.IconAlignment.Center))
+                            Me.Skin.ControlSkin.DrawImage(Draw, New Drawing.Rectangle(1, cy, Me.Size.Width, m_RowHeight), m_PicFalseKey, State, New Skin.IconInfo(OblaTec.BW2Browser.Skin.IconAlignment.Left, OblaTec.BW2Browser.Skin.IconAlignment.Center))
                         End If
                     End If
 
@@ -313,7 +313,7 @@ Namespace Tools
                             Try
                                 iName = m_Items(ctr).PictureID
                                 If m_DrawingStyle = DrawingStyle.ImageList Then
-                                    Me.Skin.ControlSkin.DrawImage(Draw, New Drawing.Rectangle(0, cy, Me.Size.Width, m_RowHeight), iName, State, New Skin.IconInfo(Skin.IconAlignment.Center, Skin.IconAlignment.Center))
+                                    Me.Skin.ControlSkin.DrawImage(Draw, New Drawing.Rectangle(0, cy, Me.Size.Width, m_RowHeight), iName, State, New Skin.IconInfo(OblaTec.BW2Browser.Skin.IconAlignment.Center, OblaTec.BW2Browser.Skin.IconAlignment.Center))
                                 End If
                             Catch : End Try
                         End If
@@ -328,15 +328,15 @@ Namespace Tools
                         ' width. Example: left border 1 plus 1 gives 2, a 16 px icon and a 60 px
                         ' caption give 2 + 16 + 60 + 2 = 80, and the comment then starts at x 75.
                         If m_Items(ctr).Comment <> Nothing AndAlso m_Items(ctr).CurrentCaption IsNot Nothing Then
-                            textRightBorder = iconwidth + iconWidth2 + CInt(Me.Skin.ControlSkin.MeasureString(Draw.GetGraphics(), m_Items.Item(ctr).CurrentCaption, New Skin.TextRenderInfo(Skin.CaptionState.Comment)).Width) + 2
+                            textRightBorder = iconwidth + iconWidth2 + CInt(Me.Skin.ControlSkin.MeasureString(Draw.GetGraphics(), m_Items.Item(ctr).CurrentCaption, New Skin.TextRenderInfo(OblaTec.BW2Browser.Skin.CaptionState.Comment)).Width) + 2
                         ElseIf m_Items(ctr).Comment <> Nothing Then
                             textRightBorder = iconwidth + iconWidth2 + 2
                         End If
 
-                        Me.Skin.ControlSkin.DrawTextAndImage(Draw, New Drawing.Rectangle(iconwidth, cy, textRightBorder, m_RowHeight), State, m_Items(ctr).CurrentCaption, iName, New Skin.TextRenderInfo(Skin.TextAlignment.Left, Skin.TextAlignment.Center, Drawing.StringTrimming.EllipsisCharacter), Nothing)
+                        Me.Skin.ControlSkin.DrawTextAndImage(Draw, New Drawing.Rectangle(iconwidth, cy, textRightBorder, m_RowHeight), State, m_Items(ctr).CurrentCaption, iName, New Skin.TextRenderInfo(OblaTec.BW2Browser.Skin.TextAlignment.Left, OblaTec.BW2Browser.Skin.TextAlignment.Center, Drawing.StringTrimming.EllipsisCharacter), Nothing)
 
                         Dim commentedTextleftPosition As Int32 = textRightBorder - 5
-                        If m_Items(ctr).Comment <> Nothing Then Me.Skin.ControlSkin.DrawText(Draw, New Drawing.Rectangle(commentedTextleftPosition, cy, Me.Size.Width, m_RowHeight), m_Items(ctr).Comment, State, New Skin.TextRenderInfo(Skin.TextAlignment.Left, Skin.TextAlignment.Center, Skin.CaptionState.Comment, Drawing.StringTrimming.EllipsisCharacter))
+                        If m_Items(ctr).Comment <> Nothing Then Me.Skin.ControlSkin.DrawText(Draw, New Drawing.Rectangle(commentedTextleftPosition, cy, Me.Size.Width, m_RowHeight), m_Items(ctr).Comment, State, New Skin.TextRenderInfo(OblaTec.BW2Browser.Skin.TextAlignment.Left, OblaTec.BW2Browser.Skin.TextAlignment.Center, OblaTec.BW2Browser.Skin.CaptionState.Comment, Drawing.StringTrimming.EllipsisCharacter))
                     End If
                 Else
                     Me.Skin.ControlSkin.DrawMenuSeparator(Draw, m_ItemPositions(cyindex).Rect.X, m_ItemPositions(cyindex).Rect.Y, m_ItemPositions(cyindex).Rect.Width)
@@ -357,7 +357,7 @@ Namespace Tools
 
         'Border
         If m_BorderStyle = ListBorderStyle.Border3D AndAlso Not TypeOf Me.Container Is DropDownContainer Then
-            Me.Skin.ControlSkin.DrawBorder(Draw, New Drawing.Rectangle(Nothing, Me.Size), 0, Skin.BorderStyle.Border3D)
+            Me.Skin.ControlSkin.DrawBorder(Draw, New Drawing.Rectangle(Nothing, Me.Size), 0, OblaTec.BW2Browser.Skin.BorderStyle.Border3D)
         End If
     End Sub
     ''' <summary>

@@ -298,7 +298,7 @@ Public Class ListItem
   Public Overridable Sub ExportLayout(ByVal tw As XmlTextWriter, ByVal Context As BusinessObjects.ExportContext)
     If Context IsNot Nothing Then
       Select Case Context.Type
-        Case BusinessObjects.ExportContext.ExportType.Layout
+        Case BusinessObjects.ExportContext.ExportType.Web
           tw.WriteStartElement("ListItem")
           ' Option and Type are written as fixed values for every item; Key must be convertible by
           ' CStr.

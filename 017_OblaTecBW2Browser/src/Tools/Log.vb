@@ -266,7 +266,7 @@ Public Class Log
             ' A failed delete of the temporary file is ignored so it cannot hide the outcome of
             ' the export.
             Try
-                DeleteFile(m_BItem.Portal.TempPath & TempFilename)
+                If System.IO.File.Exists(m_BItem.Portal.TempPath & TempFilename) Then System.IO.File.Delete(m_BItem.Portal.TempPath & TempFilename)
             Catch
             End Try
         End Try

@@ -107,7 +107,7 @@ Public Class MenuItem
         End If
         ' Only the XML export type writes anything. For other types the method returns silently.
         Select Case Context.Type
-            Case ExportContext.ExportType.XML
+            Case ExportContext.ExportType.Web
                 Dim mi As MenuItem = Me
                 ' Compared without case, and any match leaves the item and its children out of the
                 ' export.

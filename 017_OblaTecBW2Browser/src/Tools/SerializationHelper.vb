@@ -23,7 +23,7 @@ Public Class SerializationHelper
         ' Serializes first and then encrypts, compressed and authenticated. ReadHashTable needs
         ' the same key to undo it.
         If Not EncryptionKey Is Nothing Then
-            retval = New CryptoProvider().Encrypt(retval, EncryptionKey, EncryptionMethod.Aes, CompressionMethod.Deflate, MessageAuthenticationMethod.HmacSha256)
+            retval = New CryptoProvider().Encrypt(retval, EncryptionKey, EncryptionMethod.Aes, CompressionMethod.DeflateCompression, MessageAuthenticationMethod.HmacSha256)
         End If
 
         Return retval

@@ -26,9 +26,9 @@ Namespace Tools
                     ' Integer, Boolean and Date columns always sort asNormal. The requested
                     ' SortByDatatype applies only to other types.
                     Select Case m_Table.Columns.Column(ColumnIndex).DataType
-                        Case BW2Global.DataTypeEnum.Int16, BW2Global.DataTypeEnum.Int32, BW2Global.DataTypeEnum.Int64
+                        Case BW2Global.DataTypeEnum.tShort, BW2Global.DataTypeEnum.tInteger, BW2Global.DataTypeEnum.tLong
                             .SortByDatatype = SortAsDataTypes.asNormal
-                        Case BW2Global.DataTypeEnum.Boolean, BW2Global.DataTypeEnum.Date
+                        Case BW2Global.DataTypeEnum.tBoolean, BW2Global.DataTypeEnum.tDate
                             .SortByDatatype = SortAsDataTypes.asNormal
                         Case Else
                             .SortByDatatype = SortByDatatype

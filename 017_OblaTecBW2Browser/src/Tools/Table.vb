@@ -4,7 +4,7 @@ Imports OblaTec.BW2Browser.TimeZoneConversion
 Imports OblaTec.BW2Global
 
 Namespace Tools
-Public Class Table
+Partial Public Class Table
 
     Public Shared ReadOnly tsDatabaseTable As New TraceSource("Portal.Database.Table")
 
@@ -246,7 +246,7 @@ Public Class Table
         Try
             With Me.m_T.Columns(ColumnIndex)
                 Select Case .DataType
-                    Case DataTypeEnum.DbString, DataTypeEnum.UnicodeString
+                    Case DataTypeEnum.tString, DataTypeEnum.tString
                         Dim str As String = CType(key, String)
                         Dim strings() As String
                         strings = .Storage.Strings
@@ -256,63 +256,63 @@ Public Class Table
                             ' two lookups can disagree on the same key.
                             If str = strings(si(i)) Then Return i
                         Next
-                    Case DataTypeEnum.DbLong
+                    Case DataTypeEnum.tLong
                         Dim l As Long = CType(key, Long)
                         Dim longs() As Long
                         longs = .Storage.Longs
                         For i As Integer = 0 To Me.m_T.RowCount - 1
                             If l = longs(si(i)) Then Return i
                         Next
-                    Case DataTypeEnum.DbInteger
+                    Case DataTypeEnum.tInteger
                         Dim l As Integer = CType(key, Integer)
                         Dim integers() As Integer
                         integers = .Storage.Integers
                         For i As Integer = 0 To Me.m_T.RowCount - 1
                             If l = integers(si(i)) Then Return i
                         Next
-                    Case DataTypeEnum.DbShort
+                    Case DataTypeEnum.tShort
                         Dim l As Short = CType(key, Short)
                         Dim shorts() As Short
                         shorts = .Storage.Shorts
                         For i As Integer = 0 To Me.m_T.RowCount - 1
                             If l = shorts(si(i)) Then Return i
                         Next
-                    Case DataTypeEnum.DbByte
+                    Case DataTypeEnum.tByte
                         Dim l As Byte = CType(key, Byte)
                         Dim bytes() As Byte
                         bytes = .Storage.Bytes
                         For i As Integer = 0 To Me.m_T.RowCount - 1
                             If l = bytes(si(i)) Then Return i
                         Next
-                    Case DataTypeEnum.DbBoolean
+                    Case DataTypeEnum.tBoolean
                         Dim l As Boolean = CType(key, Boolean)
                         Dim booleans() As Boolean
                         booleans = .Storage.Booleans
                         For i As Integer = 0 To Me.m_T.RowCount - 1
                             If l = booleans(si(i)) Then Return i
                         Next
-                    Case DataTypeEnum.DbDouble
+                    Case DataTypeEnum.tDouble
                         Dim l As Double = CType(key, Double)
                         Dim doubles() As Double
                         doubles = .Storage.Doubles
                         For i As Integer = 0 To Me.m_T.RowCount - 1
                             If l = doubles(si(i)) Then Return i
                         Next
-                    Case DataTypeEnum.DbDecimal
+                    Case DataTypeEnum.tDecimal
                         Dim l As Decimal = CType(key, Decimal)
                         Dim decimals() As Decimal
                         decimals = .Storage.Decimals
                         For i As Integer = 0 To Me.m_T.RowCount - 1
                             If l = decimals(si(i)) Then Return i
                         Next
-                    Case DataTypeEnum.DbDateTime
+                    Case DataTypeEnum.tDate
                         Dim l As Date = CType(key, Date)
                         Dim dates() As Date
                         dates = .Storage.Dates
                         For i As Integer = 0 To Me.m_T.RowCount - 1
                             If l = dates(si(i)) Then Return i
                         Next
-                    Case DataTypeEnum.DbByteArray
+                    Case DataTypeEnum.tByteArray
                         Throw New ArgumentException("Byte array types not allowed")
                     Case Else
                         Throw New ArgumentException("unknown type")
@@ -333,25 +333,25 @@ Public Class Table
         With Me.m_T.Columns(ColumnIndex)
             Try
                 Select Case .DataType
-                    Case DataTypeEnum.DbString, DataTypeEnum.UnicodeString
+                    Case DataTypeEnum.tString, DataTypeEnum.tString
                         Return Array.IndexOf(Of String)(.Storage.Strings, CType(key, String), 0, Me.m_T.BaseRowCount)
-                    Case DataTypeEnum.DbLong
+                    Case DataTypeEnum.tLong
                         Return Array.IndexOf(Of Long)(.Storage.Longs, CType(key, Long), 0, Me.m_T.BaseRowCount)
-                    Case DataTypeEnum.DbInteger
+                    Case DataTypeEnum.tInteger
                         Return Array.IndexOf(Of Integer)(.Storage.Integers, CType(key, Integer), 0, Me.m_T.BaseRowCount)
-                    Case DataTypeEnum.DbShort
+                    Case DataTypeEnum.tShort
                         Return Array.IndexOf(Of Short)(.Storage.Shorts, CType(key, Short), 0, Me.m_T.BaseRowCount)
-                    Case DataTypeEnum.DbByte
+                    Case DataTypeEnum.tByte
                         Return Array.IndexOf(Of Byte)(.Storage.Bytes, CType(key, Byte), 0, Me.m_T.BaseRowCount)
-                    Case DataTypeEnum.DbBoolean
+                    Case DataTypeEnum.tBoolean
                         Return Array.IndexOf(Of Boolean)(.Storage.Booleans, CType(key, Boolean), 0, Me.m_T.BaseRowCount)
-                    Case DataTypeEnum.DbDouble
+                    Case DataTypeEnum.tDouble
                         Return Array.IndexOf(Of Double)(.Storage.Doubles, CType(key, Double), 0, Me.m_T.BaseRowCount)
-                    Case DataTypeEnum.DbDecimal
+                    Case DataTypeEnum.tDecimal
                         Return Array.IndexOf(Of Decimal)(.Storage.Decimals, CType(key, Decimal), 0, Me.m_T.BaseRowCount)
-                    Case DataTypeEnum.DbDateTime
+                    Case DataTypeEnum.tDate
                         Return Array.IndexOf(Of Date)(.Storage.Dates, CType(key, Date), 0, Me.m_T.BaseRowCount)
-                    Case DataTypeEnum.DbByteArray
+                    Case DataTypeEnum.tByteArray
                         Throw New ArgumentException("Byte array types not allowed")
                     Case Else
                         Throw New ArgumentException("unknown type")
@@ -372,7 +372,7 @@ Public Class Table
             If Me.Columns(TargetColumn) = False Then
                 ' The target column is created as DbString if it is missing. Any failure, such as
                 ' an unknown ID or BOID column, is swallowed.
-                C = Me.Columns.Add(TargetColumn, DataTypeEnum.DbString).Index
+                C = Me.Columns.Add(TargetColumn, DataTypeEnum.tString).Index
             Else
                 C = Me.Columns.Column(TargetColumn).Index
             End If
@@ -449,11 +449,11 @@ Public Class Table
             For i As Integer = 0 To Me.m_T.BaseRowCount - 1
                 r = False
                 Select Case Me.m_T.Columns(c).DataType
-                    Case DataTypeEnum.DbBoolean
+                    Case DataTypeEnum.tBoolean
                         r = Me.m_T.Columns(c).Storage.Booleans(i) = CType(Value, Boolean)
-                    Case DataTypeEnum.DbByte
+                    Case DataTypeEnum.tByte
                         r = Me.m_T.Columns(c).Storage.Bytes(i) = CType(Value, Byte)
-                    Case DataTypeEnum.DbByteArray
+                    Case DataTypeEnum.tByteArray
                         Dim a(), b() As Byte
                         a = CType(Value, Byte())
                         b = CType(Me.m_T.Columns(c).Storage.ByteArrays(i), Byte())
@@ -468,19 +468,19 @@ Public Class Table
                         Else
                             r = False
                         End If
-                    Case DataTypeEnum.DbDateTime
+                    Case DataTypeEnum.tDate
                         r = Me.m_T.Columns(c).Storage.Dates(i) = CType(Value, Date)
-                    Case DataTypeEnum.DbDecimal
+                    Case DataTypeEnum.tDecimal
                         r = Me.m_T.Columns(c).Storage.Decimals(i) = CType(Value, Decimal)
-                    Case DataTypeEnum.DbDouble
+                    Case DataTypeEnum.tDouble
                         r = Me.m_T.Columns(c).Storage.Doubles(i) = CType(Value, Double)
-                    Case DataTypeEnum.DbInteger
+                    Case DataTypeEnum.tInteger
                         r = Me.m_T.Columns(c).Storage.Integers(i) = CType(Value, Integer)
-                    Case DataTypeEnum.DbLong
+                    Case DataTypeEnum.tLong
                         r = Me.m_T.Columns(c).Storage.Longs(i) = CType(Value, Long)
-                    Case DataTypeEnum.DbShort
+                    Case DataTypeEnum.tShort
                         r = Me.m_T.Columns(c).Storage.Shorts(i) = CType(Value, Short)
-                    Case DataTypeEnum.DbString, DataTypeEnum.UnicodeString
+                    Case DataTypeEnum.tString, DataTypeEnum.tString
                         ' With Option Compare Text this comparison ignores case.
                         r = Me.m_T.Columns(c).Storage.Strings(i) = CType(Value, String)
                     Case Else
@@ -533,7 +533,7 @@ Public Class Table
                 If exists Then
                     With .Columns(ci2)
                         Select Case .DataType
-                            Case DataTypeEnum.UnicodeString, DataTypeEnum.DbString
+                            Case DataTypeEnum.tString, DataTypeEnum.tString
 
 
                                 Try
@@ -541,35 +541,35 @@ Public Class Table
                                 Catch ex As Exception
                                     .Storage.Strings(RowIndex) = ""
                                 End Try
-                            Case DataTypeEnum.DbLong
+                            Case DataTypeEnum.tLong
 
                                 Try
                                     .Storage.Longs(RowIndex) = CType(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index), Long)
                                 Catch ex As Exception
                                     .Storage.Longs(RowIndex) = 0
                                 End Try
-                            Case DataTypeEnum.DbInteger
+                            Case DataTypeEnum.tInteger
 
                                 Try
                                     .Storage.Integers(RowIndex) = CType(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index), Integer)
                                 Catch ex As Exception
                                     .Storage.Integers(RowIndex) = 0
                                 End Try
-                            Case DataTypeEnum.DbShort
+                            Case DataTypeEnum.tShort
 
                                 Try
                                     .Storage.Shorts(RowIndex) = CType(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index), Short)
                                 Catch ex As Exception
                                     .Storage.Shorts(RowIndex) = 0
                                 End Try
-                            Case DataTypeEnum.DbByte
+                            Case DataTypeEnum.tByte
 
                                 Try
                                     .Storage.Bytes(RowIndex) = CType(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index), Byte)
                                 Catch ex As Exception
                                     .Storage.Bytes(RowIndex) = 0
                                 End Try
-                            Case DataTypeEnum.DbBoolean
+                            Case DataTypeEnum.tBoolean
                                 Try
                                     .Storage.Booleans(RowIndex) = CType(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index), Boolean)
                                 Catch ex As Exception
@@ -578,28 +578,28 @@ Public Class Table
                                     ' array.
                                     .Storage.Booleans(RowIndex) = True
                                 End Try
-                            Case DataTypeEnum.DbDouble
+                            Case DataTypeEnum.tDouble
 
                                 Try
                                     .Storage.Doubles(RowIndex) = CType(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index), Double)
                                 Catch ex As Exception
                                     .Storage.Doubles(RowIndex) = 0.0
                                 End Try
-                            Case DataTypeEnum.DbDecimal
+                            Case DataTypeEnum.tDecimal
 
                                 Try
                                     .Storage.Decimals(RowIndex) = CType(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index), Decimal)
                                 Catch ex As Exception
                                     .Storage.Decimals(RowIndex) = 0
                                 End Try
-                            Case DataTypeEnum.DbDateTime
+                            Case DataTypeEnum.tDate
 
                                 If IsDate(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index)) Then
                                     .Storage.Dates(RowIndex) = CType(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index), Date)
                                 Else
                                     .Storage.Dates(RowIndex) = Date.MinValue
                                 End If
-                            Case DataTypeEnum.DbByteArray
+                            Case DataTypeEnum.tByteArray
 
                                 Try
                                     .Storage.ByteArrays(RowIndex) = CType(Table.GetValue(TableRowIndex, cols.Column(ColIndex).m_Index), Byte())
@@ -722,7 +722,7 @@ Public Class Table
                 ' case, are stream columns. Only their byte array form is unpacked; other types
                 ' are copied like normal columns unless the name is already present.
                 If (Me.m_T.Columns(i).Name.StartsWith("stream_", System.StringComparison.InvariantCultureIgnoreCase) OrElse String.Equals(Me.m_T.Columns(i).Name, "itempropertystream_values", StringComparison.InvariantCultureIgnoreCase)) Then
-                    If Me.m_T.Columns(i).DataType = DataTypeEnum.DbByteArray Then
+                    If Me.m_T.Columns(i).DataType = DataTypeEnum.tByteArray Then
                         ExtractStreamColumn(tbRet, i, (tbDef IsNot Nothing))
                     ElseIf tbRet.Columns(Me.m_T.Columns(i).Name) = False Then
                         Me.AddNormalColumn(tbRet, i)
@@ -744,38 +744,38 @@ Public Class Table
         cindex = tb.Columns.Column(Me.m_T.Columns(Index).Name).Index
         tb.m_T.Columns(cindex).IDColumn = Me.m_T.Columns(Index).IDColumn
         Select Case Me.m_T.Columns(Index).DataType
-            Case DataTypeEnum.DbBoolean
+            Case DataTypeEnum.tBoolean
                 ' The whole storage array is copied, including capacity beyond the row count, so
                 ' the two tables do not share value arrays.
                 tb.m_T.Columns(cindex).Storage.Booleans = New Boolean(Me.m_T.Columns(Index).Storage.Booleans.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.Booleans, tb.m_T.Columns(cindex).Storage.Booleans, Me.m_T.Columns(Index).Storage.Booleans.Length)
-            Case DataTypeEnum.DbByte
+            Case DataTypeEnum.tByte
                 tb.m_T.Columns(cindex).Storage.Bytes = New Byte(Me.m_T.Columns(Index).Storage.Bytes.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.Bytes, tb.m_T.Columns(cindex).Storage.Bytes, Me.m_T.Columns(Index).Storage.Bytes.Length)
-            Case DataTypeEnum.DbByteArray
+            Case DataTypeEnum.tByteArray
                 ' Array.Copy of an Object array copies references, so the copied table shares the
                 ' inner Byte() objects with this one.
                 tb.m_T.Columns(cindex).Storage.ByteArrays = New Object(Me.m_T.Columns(Index).Storage.ByteArrays.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.ByteArrays, tb.m_T.Columns(cindex).Storage.ByteArrays, Me.m_T.Columns(Index).Storage.ByteArrays.Length)
-            Case DataTypeEnum.DbDateTime
+            Case DataTypeEnum.tDate
                 tb.m_T.Columns(cindex).Storage.Dates = New Date(Me.m_T.Columns(Index).Storage.Dates.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.Dates, tb.m_T.Columns(cindex).Storage.Dates, Me.m_T.Columns(Index).Storage.Dates.Length)
-            Case DataTypeEnum.DbDecimal
+            Case DataTypeEnum.tDecimal
                 tb.m_T.Columns(cindex).Storage.Decimals = New Decimal(Me.m_T.Columns(Index).Storage.Decimals.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.Decimals, tb.m_T.Columns(cindex).Storage.Decimals, Me.m_T.Columns(Index).Storage.Decimals.Length)
-            Case DataTypeEnum.DbDouble
+            Case DataTypeEnum.tDouble
                 tb.m_T.Columns(cindex).Storage.Doubles = New Double(Me.m_T.Columns(Index).Storage.Doubles.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.Doubles, tb.m_T.Columns(cindex).Storage.Doubles, Me.m_T.Columns(Index).Storage.Doubles.Length)
-            Case DataTypeEnum.DbInteger
+            Case DataTypeEnum.tInteger
                 tb.m_T.Columns(cindex).Storage.Integers = New Integer(Me.m_T.Columns(Index).Storage.Integers.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.Integers, tb.m_T.Columns(cindex).Storage.Integers, Me.m_T.Columns(Index).Storage.Integers.Length)
-            Case DataTypeEnum.DbLong
+            Case DataTypeEnum.tLong
                 tb.m_T.Columns(cindex).Storage.Longs = New Long(Me.m_T.Columns(Index).Storage.Longs.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.Longs, tb.m_T.Columns(cindex).Storage.Longs, Me.m_T.Columns(Index).Storage.Longs.Length)
-            Case DataTypeEnum.DbShort
+            Case DataTypeEnum.tShort
                 tb.m_T.Columns(cindex).Storage.Shorts = New Short(Me.m_T.Columns(Index).Storage.Shorts.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.Shorts, tb.m_T.Columns(cindex).Storage.Shorts, Me.m_T.Columns(Index).Storage.Shorts.Length)
-            Case DataTypeEnum.DbString, DataTypeEnum.UnicodeString
+            Case DataTypeEnum.tString, DataTypeEnum.tString
                 tb.m_T.Columns(cindex).Storage.Strings = New String(Me.m_T.Columns(Index).Storage.Strings.GetUpperBound(0)) {}
                 Array.Copy(Me.m_T.Columns(Index).Storage.Strings, tb.m_T.Columns(cindex).Storage.Strings, Me.m_T.Columns(Index).Storage.Strings.Length)
             Case Else
@@ -888,7 +888,7 @@ Public Class Table
     Public Function Transpose(ByVal ColumnNamesColumn As String, ByVal ColumnsToTranspose As Hashtable) As Table
         Dim t As New Table
         Dim h As New Hashtable
-        t.Columns.Add(ColumnNamesColumn, DataTypeEnum.DbString)
+        t.Columns.Add(ColumnNamesColumn, DataTypeEnum.tString)
         Dim c_ct_i As String
         For i As Integer = 0 To Me.Rows.Count - 1
             c_ct_i = CType(Me.GetValue(i, ColumnNamesColumn), String)
@@ -926,27 +926,27 @@ Public Class Table
             If dt.Columns.Contains(cl.Name) = False Then
                 Dim colType As System.Type = Nothing
                 Select Case cl.DataType
-                    Case DataTypeEnum.DbBoolean
+                    Case DataTypeEnum.tBoolean
                         colType = GetType(Boolean)
-                    Case DataTypeEnum.DbByte
+                    Case DataTypeEnum.tByte
                         colType = GetType(Byte)
-                    Case DataTypeEnum.DbByteArray
+                    Case DataTypeEnum.tByteArray
                         colType = GetType(Byte())
-                    Case DataTypeEnum.DbDateTime
+                    Case DataTypeEnum.tDate
                         colType = GetType(Date)
-                    Case DataTypeEnum.DbDecimal
+                    Case DataTypeEnum.tDecimal
                         colType = GetType(Decimal)
-                    Case DataTypeEnum.DbDouble
+                    Case DataTypeEnum.tDouble
                         colType = GetType(Double)
-                    Case DataTypeEnum.DbInteger
+                    Case DataTypeEnum.tInteger
                         colType = GetType(Integer)
-                    Case DataTypeEnum.DbLong
+                    Case DataTypeEnum.tLong
                         colType = GetType(Long)
-                    Case DataTypeEnum.DbShort
+                    Case DataTypeEnum.tShort
                         colType = GetType(Short)
-                    Case DataTypeEnum.DbString
+                    Case DataTypeEnum.tString
                         colType = GetType(String)
-                    Case DataTypeEnum.UnicodeString
+                    Case DataTypeEnum.tString
                         colType = GetType(String)
                     Case Else
                 End Select
@@ -975,7 +975,7 @@ Public Class Table
         Dim result As New Generic.Dictionary(Of String, Object)(StringComparer.InvariantCultureIgnoreCase)
         Dim byteArray() As Byte
         For i As Integer = 0 To Me.Columns.Count - 1
-            If Me.Columns.Column(i).DataType = DataTypeEnum.DbByteArray Then
+            If Me.Columns.Column(i).DataType = DataTypeEnum.tByteArray Then
                 byteArray = CType(Me.GetValue(RowIndex, i), Byte())
                 If byteArray Is Nothing Then
                     result(Me.Columns.Column(i).Name) = "NULL"
@@ -1044,7 +1044,7 @@ Public Class Table
         End If
         With Me.m_T.Columns(ColumnIndex)
             Select Case .DataType
-                Case DataTypeEnum.UnicodeString, DataTypeEnum.DbString
+                Case DataTypeEnum.tString, DataTypeEnum.tString
 
                     Try
                         .Storage.Strings(Me.m_T.SortOrder(RowIndex)) = CType(Value, String)
@@ -1053,56 +1053,56 @@ Public Class Table
                         ' index updates below still run.
                         .Storage.Strings(Me.m_T.SortOrder(RowIndex)) = ""
                     End Try
-                Case DataTypeEnum.DbLong
+                Case DataTypeEnum.tLong
 
                     Try
                         .Storage.Longs(Me.m_T.SortOrder(RowIndex)) = CType(Value, Long)
                     Catch ex As Exception
                         .Storage.Longs(Me.m_T.SortOrder(RowIndex)) = 0
                     End Try
-                Case DataTypeEnum.DbInteger
+                Case DataTypeEnum.tInteger
 
                     Try
                         .Storage.Integers(Me.m_T.SortOrder(RowIndex)) = CType(Value, Integer)
                     Catch ex As Exception
                         .Storage.Integers(Me.m_T.SortOrder(RowIndex)) = 0
                     End Try
-                Case DataTypeEnum.DbShort
+                Case DataTypeEnum.tShort
 
                     Try
                         .Storage.Shorts(Me.m_T.SortOrder(RowIndex)) = CType(Value, Short)
                     Catch ex As Exception
                         .Storage.Shorts(Me.m_T.SortOrder(RowIndex)) = 0
                     End Try
-                Case DataTypeEnum.DbByte
+                Case DataTypeEnum.tByte
 
                     Try
                         .Storage.Bytes(Me.m_T.SortOrder(RowIndex)) = CType(Value, Byte)
                     Catch ex As Exception
                         .Storage.Bytes(Me.m_T.SortOrder(RowIndex)) = 0
                     End Try
-                Case DataTypeEnum.DbBoolean
+                Case DataTypeEnum.tBoolean
 
                     Try
                         .Storage.Booleans(Me.m_T.SortOrder(RowIndex)) = CType(Value, Boolean)
                     Catch ex As Exception
                         .Storage.Booleans(Me.m_T.SortOrder(RowIndex)) = True
                     End Try
-                Case DataTypeEnum.DbDouble
+                Case DataTypeEnum.tDouble
 
                     Try
                         .Storage.Doubles(Me.m_T.SortOrder(RowIndex)) = CType(Value, Double)
                     Catch ex As Exception
                         .Storage.Doubles(Me.m_T.SortOrder(RowIndex)) = 0.0
                     End Try
-                Case DataTypeEnum.DbDecimal
+                Case DataTypeEnum.tDecimal
 
                     Try
                         .Storage.Decimals(Me.m_T.SortOrder(RowIndex)) = CType(Value, Decimal)
                     Catch ex As Exception
                         .Storage.Decimals(Me.m_T.SortOrder(RowIndex)) = 0
                     End Try
-                Case DataTypeEnum.DbDateTime
+                Case DataTypeEnum.tDate
 
                     ' IsDate also accepts date strings, which CType then converts. Anything else
                     ' stores Date.MinValue, which GetValueSQL later writes as NULL.
@@ -1111,7 +1111,7 @@ Public Class Table
                     Else
                         .Storage.Dates(Me.m_T.SortOrder(RowIndex)) = Date.MinValue
                     End If
-                Case DataTypeEnum.DbByteArray
+                Case DataTypeEnum.tByteArray
 
                     Try
                         .Storage.ByteArrays(Me.m_T.SortOrder(RowIndex)) = CType(Value, Byte())
@@ -1157,63 +1157,63 @@ Public Class Table
         End If
         With Me.m_T.Columns(ColumnIndex)
             Select Case .DataType
-                Case DataTypeEnum.DbString, DataTypeEnum.UnicodeString
+                Case DataTypeEnum.tString, DataTypeEnum.tString
 
                     Try
                         .Storage.Strings(BaseRowIndex) = CType(value, String)
                     Catch ex As Exception
                         .Storage.Strings(BaseRowIndex) = ""
                     End Try
-                Case DataTypeEnum.DbLong
+                Case DataTypeEnum.tLong
 
                     Try
                         .Storage.Longs(BaseRowIndex) = CType(value, Long)
                     Catch ex As Exception
                         .Storage.Longs(BaseRowIndex) = 0
                     End Try
-                Case DataTypeEnum.DbInteger
+                Case DataTypeEnum.tInteger
 
                     Try
                         .Storage.Integers(BaseRowIndex) = CType(value, Integer)
                     Catch ex As Exception
                         .Storage.Integers(BaseRowIndex) = 0
                     End Try
-                Case DataTypeEnum.DbShort
+                Case DataTypeEnum.tShort
 
                     Try
                         .Storage.Shorts(BaseRowIndex) = CType(value, Short)
                     Catch ex As Exception
                         .Storage.Shorts(BaseRowIndex) = 0
                     End Try
-                Case DataTypeEnum.DbByte
+                Case DataTypeEnum.tByte
 
                     Try
                         .Storage.Bytes(BaseRowIndex) = CType(value, Byte)
                     Catch ex As Exception
                         .Storage.Bytes(BaseRowIndex) = 0
                     End Try
-                Case DataTypeEnum.DbBoolean
+                Case DataTypeEnum.tBoolean
 
                     Try
                         .Storage.Booleans(BaseRowIndex) = CType(value, Boolean)
                     Catch ex As Exception
                         .Storage.Booleans(BaseRowIndex) = True
                     End Try
-                Case DataTypeEnum.DbDouble
+                Case DataTypeEnum.tDouble
 
                     Try
                         .Storage.Doubles(BaseRowIndex) = CType(value, Double)
                     Catch ex As Exception
                         .Storage.Doubles(BaseRowIndex) = 0.0
                     End Try
-                Case DataTypeEnum.DbDecimal
+                Case DataTypeEnum.tDecimal
 
                     Try
                         .Storage.Decimals(BaseRowIndex) = CType(value, Decimal)
                     Catch ex As Exception
                         .Storage.Decimals(BaseRowIndex) = 0
                     End Try
-                Case DataTypeEnum.DbDateTime
+                Case DataTypeEnum.tDate
 
                     If IsDate(value) Then
                         .Storage.Dates(BaseRowIndex) = CType(value, Date)
@@ -1221,7 +1221,7 @@ Public Class Table
                         ' Nothing for a Date is Date.MinValue, the same fallback SetValue uses.
                         .Storage.Dates(BaseRowIndex) = Nothing
                     End If
-                Case DataTypeEnum.DbByteArray
+                Case DataTypeEnum.tByteArray
 
                     Try
                         .Storage.ByteArrays(BaseRowIndex) = CType(value, Byte())
@@ -1309,25 +1309,25 @@ Public Class Table
                 t.Start()
             End If
             Select Case .DataType
-                Case DataTypeEnum.UnicodeString, DataTypeEnum.DbString
+                Case DataTypeEnum.tString, DataTypeEnum.tString
                     retval = .Storage.Strings(Me.m_T.SortOrder(RowIndex))
-                Case DataTypeEnum.DbLong
+                Case DataTypeEnum.tLong
                     retval = .Storage.Longs(Me.m_T.SortOrder(RowIndex))
-                Case DataTypeEnum.DbInteger
+                Case DataTypeEnum.tInteger
                     retval = .Storage.Integers(Me.m_T.SortOrder(RowIndex))
-                Case DataTypeEnum.DbShort
+                Case DataTypeEnum.tShort
                     retval = .Storage.Shorts(Me.m_T.SortOrder(RowIndex))
-                Case DataTypeEnum.DbByte
+                Case DataTypeEnum.tByte
                     retval = .Storage.Bytes(Me.m_T.SortOrder(RowIndex))
-                Case DataTypeEnum.DbBoolean
+                Case DataTypeEnum.tBoolean
                     retval = .Storage.Booleans(Me.m_T.SortOrder(RowIndex))
-                Case DataTypeEnum.DbDouble
+                Case DataTypeEnum.tDouble
                     retval = .Storage.Doubles(Me.m_T.SortOrder(RowIndex))
-                Case DataTypeEnum.DbDecimal
+                Case DataTypeEnum.tDecimal
                     retval = .Storage.Decimals(Me.m_T.SortOrder(RowIndex))
-                Case DataTypeEnum.DbDateTime
+                Case DataTypeEnum.tDate
                     retval = .Storage.Dates(Me.m_T.SortOrder(RowIndex))
-                Case DataTypeEnum.DbByteArray
+                Case DataTypeEnum.tByteArray
                     retval = .Storage.ByteArrays(Me.m_T.SortOrder(RowIndex))
                 ' An unrecognised data type returns Nothing.
                 Case Else
@@ -1363,25 +1363,25 @@ Public Class Table
         End If
         With Me.m_T.Columns(ColumnIndex)
             Select Case .DataType
-                Case DataTypeEnum.DbString, DataTypeEnum.UnicodeString
+                Case DataTypeEnum.tString, DataTypeEnum.tString
                     retval = .Storage.Strings(BaseRowIndex)
-                Case DataTypeEnum.DbLong
+                Case DataTypeEnum.tLong
                     retval = .Storage.Longs(BaseRowIndex)
-                Case DataTypeEnum.DbInteger
+                Case DataTypeEnum.tInteger
                     retval = .Storage.Integers(BaseRowIndex)
-                Case DataTypeEnum.DbShort
+                Case DataTypeEnum.tShort
                     retval = .Storage.Shorts(BaseRowIndex)
-                Case DataTypeEnum.DbByte
+                Case DataTypeEnum.tByte
                     retval = .Storage.Bytes(BaseRowIndex)
-                Case DataTypeEnum.DbBoolean
+                Case DataTypeEnum.tBoolean
                     retval = .Storage.Booleans(BaseRowIndex)
-                Case DataTypeEnum.DbDouble
+                Case DataTypeEnum.tDouble
                     retval = .Storage.Doubles(BaseRowIndex)
-                Case DataTypeEnum.DbDecimal
+                Case DataTypeEnum.tDecimal
                     retval = .Storage.Decimals(BaseRowIndex)
-                Case DataTypeEnum.DbDateTime
+                Case DataTypeEnum.tDate
                     retval = .Storage.Dates(BaseRowIndex)
-                Case DataTypeEnum.DbByteArray
+                Case DataTypeEnum.tByteArray
                     retval = .Storage.ByteArrays(BaseRowIndex)
                 Case Else
             End Select
@@ -1397,25 +1397,25 @@ Public Class Table
         Dim retval As Object
         With Me.m_T.Columns(ColumnIndex)
             Select Case .DataType
-                Case DataTypeEnum.UnicodeString, DataTypeEnum.DbString
+                Case DataTypeEnum.tString, DataTypeEnum.tString
                     retval = .Storage.Strings(BaseRowIndex)
-                Case DataTypeEnum.DbLong
+                Case DataTypeEnum.tLong
                     retval = .Storage.Longs(BaseRowIndex)
-                Case DataTypeEnum.DbInteger
+                Case DataTypeEnum.tInteger
                     retval = .Storage.Integers(BaseRowIndex)
-                Case DataTypeEnum.DbShort
+                Case DataTypeEnum.tShort
                     retval = .Storage.Shorts(BaseRowIndex)
-                Case DataTypeEnum.DbByte
+                Case DataTypeEnum.tByte
                     retval = .Storage.Bytes(BaseRowIndex)
-                Case DataTypeEnum.DbBoolean
+                Case DataTypeEnum.tBoolean
                     retval = .Storage.Booleans(BaseRowIndex)
-                Case DataTypeEnum.DbDouble
+                Case DataTypeEnum.tDouble
                     retval = .Storage.Doubles(BaseRowIndex)
-                Case DataTypeEnum.DbDecimal
+                Case DataTypeEnum.tDecimal
                     retval = .Storage.Decimals(BaseRowIndex)
-                Case DataTypeEnum.DbDateTime
+                Case DataTypeEnum.tDate
                     retval = .Storage.Dates(BaseRowIndex)
-                Case DataTypeEnum.DbByteArray
+                Case DataTypeEnum.tByteArray
                     retval = .Storage.ByteArrays(BaseRowIndex)
                 Case Else
             End Select
@@ -1442,25 +1442,25 @@ Public Class Table
                 t.Start()
             End If
             Select Case .DataType
-                Case DataTypeEnum.DbString, DataTypeEnum.UnicodeString
+                Case DataTypeEnum.tString, DataTypeEnum.tString
                     Return .Storage.Strings(si(RowIndex))
-                Case DataTypeEnum.DbLong
+                Case DataTypeEnum.tLong
                     Return Format(.Storage.Longs(si(RowIndex)), .ValueFormat)
-                Case DataTypeEnum.DbInteger
+                Case DataTypeEnum.tInteger
                     Return Format(.Storage.Integers(si(RowIndex)), .ValueFormat)
-                Case DataTypeEnum.DbShort
+                Case DataTypeEnum.tShort
                     Return Format(.Storage.Shorts(si(RowIndex)), .ValueFormat)
-                Case DataTypeEnum.DbByte
+                Case DataTypeEnum.tByte
                     Return Format(.Storage.Bytes(si(RowIndex)), .ValueFormat)
-                Case DataTypeEnum.DbBoolean
+                Case DataTypeEnum.tBoolean
                     Return Format(.Storage.Booleans(si(RowIndex)), .ValueFormat)
-                Case DataTypeEnum.DbDouble
+                Case DataTypeEnum.tDouble
                     Return Format(.Storage.Doubles(si(RowIndex)), .ValueFormat)
-                Case DataTypeEnum.DbDecimal
+                Case DataTypeEnum.tDecimal
                     Return Format(.Storage.Decimals(si(RowIndex)), .ValueFormat)
-                Case DataTypeEnum.DbDateTime
+                Case DataTypeEnum.tDate
                     Return Format(.Storage.Dates(si(RowIndex)), .ValueFormat)
-                Case DataTypeEnum.DbByteArray
+                Case DataTypeEnum.tByteArray
                     Return "[Binary]"
                 Case Else
             End Select
@@ -1477,7 +1477,7 @@ Public Class Table
 
         v = Me.GetValue(RowIndex, ColumnIndex)
         Select Case dt
-            Case DataTypeEnum.DbDateTime
+            Case DataTypeEnum.tDate
                 If IsDate(v) Then
                     ' Zero ticks is Date.MinValue, which the setters store when a value is not a
                     ' date. Such cells are written as NULL.
@@ -1500,7 +1500,7 @@ Public Class Table
                 Else
                     Retval = "NULL"
                 End If
-            Case DataTypeEnum.DbString
+            Case DataTypeEnum.tString
                 If WithSingleQuotes Then
                     Try
                         ' Single quotes are doubled for SQL, so it's becomes 'it''s'. A value that
@@ -1516,7 +1516,7 @@ Public Class Table
                         Retval = ""
                     End Try
                 End If
-            Case DataTypeEnum.DbByteArray
+            Case DataTypeEnum.tByteArray
                 Try
                     Dim b() As Byte
                     b = CType(v, Byte())
@@ -1532,7 +1532,7 @@ Public Class Table
                 Catch
                     Retval = "0x"
                 End Try
-            Case DataTypeEnum.DbBoolean
+            Case DataTypeEnum.tBoolean
                 Try
                     If CType(v, Boolean) Then
                         Retval = "1"
@@ -1542,7 +1542,7 @@ Public Class Table
                 Catch
                     Retval = ""
                 End Try
-            Case DataTypeEnum.UnicodeString
+            Case DataTypeEnum.tString
                 ' An empty UnicodeString becomes NULL, while an empty DbString becomes ''. Quotes
                 ' are doubled, so it's becomes 'it''s'.
                 If CType(v, String) = "" Then

@@ -28,7 +28,7 @@ Friend Class TableStructure
     ''' </summary>
     Public SortOrder() As Integer
     Public SortFields() As SortkeyStructure
-    Public Filters() As TableFilter.FilterStructure
+    Public Filters() As FilterStructure
     Public FiltersOR As Boolean
     ''' <summary>
     ''' Its values are column indexes, searched by filters with Index -1.
@@ -107,37 +107,37 @@ Friend Class TableStructure
         For ColumnIndex = 0 To ColumnCount - 1
             With Columns(ColumnIndex).Storage
                 Select Case Columns(ColumnIndex).DataType
-                    Case DataTypeEnum.bool
+                    Case DataTypeEnum.tBoolean
                         ' Shifts the tail left by one and clears the freed last slot. With
                         ' BaseRowCount 5 and RowIndex 1, rows 2..4 move to 1..3 and slot 4 is
                         ' cleared.
                         Array.Copy(.Booleans, RowIndex + 1, .Booleans, RowIndex, BaseRowCount - 1 - RowIndex)
                         .Booleans(BaseRowCount - 1) = Nothing
-                    Case DataTypeEnum.[byte]
+                    Case DataTypeEnum.tByte
                         Array.Copy(.Bytes, RowIndex + 1, .Bytes, RowIndex, BaseRowCount - 1 - RowIndex)
                         .Bytes(BaseRowCount - 1) = Nothing
-                    Case DataTypeEnum.datetime
+                    Case DataTypeEnum.tDate
                         Array.Copy(.Dates, RowIndex + 1, .Dates, RowIndex, BaseRowCount - 1 - RowIndex)
                         .Dates(BaseRowCount - 1) = Nothing
-                    Case DataTypeEnum.[decimal]
+                    Case DataTypeEnum.tDecimal
                         Array.Copy(.Decimals, RowIndex + 1, Columns(ColumnIndex).Storage.Decimals, RowIndex, BaseRowCount - 1 - RowIndex)
                         .Decimals(BaseRowCount - 1) = Nothing
-                    Case DataTypeEnum.[double]
+                    Case DataTypeEnum.tDouble
                         Array.Copy(.Doubles, RowIndex + 1, .Doubles, RowIndex, BaseRowCount - 1 - RowIndex)
                         .Doubles(BaseRowCount - 1) = Nothing
-                    Case DataTypeEnum.[int]
+                    Case DataTypeEnum.tInteger
                         Array.Copy(.Integers, RowIndex + 1, .Integers, RowIndex, BaseRowCount - 1 - RowIndex)
                         .Integers(BaseRowCount - 1) = Nothing
-                    Case DataTypeEnum.[long]
+                    Case DataTypeEnum.tLong
                         Array.Copy(.Longs, RowIndex + 1, .Longs, RowIndex, BaseRowCount - 1 - RowIndex)
                         .Longs(BaseRowCount - 1) = Nothing
-                    Case DataTypeEnum.blob
+                    Case DataTypeEnum.tByteArray
                         Array.Copy(.ByteArrays, RowIndex + 1, .ByteArrays, RowIndex, BaseRowCount - 1 - RowIndex)
                         .ByteArrays(BaseRowCount - 1) = Nothing
-                    Case DataTypeEnum.[short]
+                    Case DataTypeEnum.tShort
                         Array.Copy(.Shorts, RowIndex + 1, .Shorts, RowIndex, BaseRowCount - 1 - RowIndex)
                         .Shorts(BaseRowCount - 1) = Nothing
-                    Case DataTypeEnum.text, DataTypeEnum.id
+                    Case DataTypeEnum.tString, DataTypeEnum.tUniqueID
                         Array.Copy(.Strings, RowIndex + 1, .Strings, RowIndex, BaseRowCount - 1 - RowIndex)
                         .Strings(BaseRowCount - 1) = ""
                 End Select
@@ -234,7 +234,7 @@ Friend Class TableStructure
                 If Not valid Then
                     Return False
                 End If
-            ElseIf Filters(ColIndex).UseValueFormat AndAlso Columns(ColIndexToCheck).DataType = DataTypeEnum.datetime Then
+            ElseIf Filters(ColIndex).UseValueFormat AndAlso Columns(ColIndexToCheck).DataType = DataTypeEnum.tDate Then
                 If Not IsDate(value) Then
                     Return False
                 Else
@@ -254,28 +254,28 @@ Friend Class TableStructure
     ''' Ordering operators compare lower-cased text, not numbers. A formatted numeric "10" is
     ''' smaller than "9".
     ''' </summary>
-    Private Function Compare(Value As String, ToCompareValue As String, [Operator] As TableFilter.FilterOperator, ByRef Invalid As Boolean, CanCompareLikeBeginEtc As Boolean) As Boolean
+    Private Function Compare(Value As String, ToCompareValue As String, [Operator] As FilterOperator, ByRef Invalid As Boolean, CanCompareLikeBeginEtc As Boolean) As Boolean
         Select Case [Operator]
-            Case TableFilter.FilterOperator.equal
+            Case FilterOperator.equal
                 Return String.Equals(Value, ToCompareValue, StringComparison.InvariantCultureIgnoreCase)
-            Case TableFilter.FilterOperator.bigger
+            Case FilterOperator.bigger
                 Return (Value.ToLower(System.Globalization.CultureInfo.InvariantCulture) > ToCompareValue.ToLower(System.Globalization.CultureInfo.InvariantCulture))
-            Case TableFilter.FilterOperator.biggerequal
+            Case FilterOperator.biggerequal
                 Return (Value.ToLower(System.Globalization.CultureInfo.InvariantCulture) >= ToCompareValue.ToLower(System.Globalization.CultureInfo.InvariantCulture))
-            Case TableFilter.FilterOperator.smaller
+            Case FilterOperator.smaller
                 Return (Value.ToLower(System.Globalization.CultureInfo.InvariantCulture) < ToCompareValue.ToLower(System.Globalization.CultureInfo.InvariantCulture))
-            Case TableFilter.FilterOperator.smallerequal
+            Case FilterOperator.smallerequal
                 Return (Value.ToLower(System.Globalization.CultureInfo.InvariantCulture) <= ToCompareValue.ToLower(System.Globalization.CultureInfo.InvariantCulture))
             ' Only the column value passes through TextConverter.CleanText; the filter value is
             ' used as given.
-            Case TableFilter.FilterOperator.likebegin, TableFilter.FilterOperator.likemid, TableFilter.FilterOperator.likeend
+            Case FilterOperator.likebegin, FilterOperator.likemid, FilterOperator.likeend
                 If CanCompareLikeBeginEtc Then
                     Select Case [Operator]
-                        Case TableFilter.FilterOperator.likebegin
+                        Case FilterOperator.likebegin
                             Return (TextConverter.CleanText(Value.ToLower(System.Globalization.CultureInfo.InvariantCulture)).StartsWith(ToCompareValue, StringComparison.InvariantCultureIgnoreCase))
-                        Case TableFilter.FilterOperator.likemid
+                        Case FilterOperator.likemid
                             Return (TextConverter.CleanText(Value.ToLower(System.Globalization.CultureInfo.InvariantCulture)).IndexOf(ToCompareValue, StringComparison.InvariantCultureIgnoreCase) >= 0)
-                        Case TableFilter.FilterOperator.likeend
+                        Case FilterOperator.likeend
                             Return (TextConverter.CleanText(Value.ToLower(System.Globalization.CultureInfo.InvariantCulture)).EndsWith(ToCompareValue, StringComparison.InvariantCultureIgnoreCase))
                     End Select
                 Else
@@ -291,12 +291,12 @@ Friend Class TableStructure
     ''' Invalid means the filter does not apply to this column or value. Such a row passes unless
     ''' InvalidAsFalse is set. Complement inverts only valid results.
     ''' </summary>
-    Private Function FilterColumn(ByVal RowIndex As Integer, ByVal ColumnIndex As Integer, ByVal Value As String, ByVal [Operator] As TableFilter.FilterOperator, ByVal Complement As Boolean, ByVal UseValueFormat As Boolean, Optional ByVal InvalidAsFalse As Boolean = False) As Boolean
+    Private Function FilterColumn(ByVal RowIndex As Integer, ByVal ColumnIndex As Integer, ByVal Value As String, ByVal [Operator] As FilterOperator, ByVal Complement As Boolean, ByVal UseValueFormat As Boolean, Optional ByVal InvalidAsFalse As Boolean = False) As Boolean
         Dim Valid As Boolean = False
         Dim Invalid As Boolean = False
         With Columns(ColumnIndex)
             Select Case .DataType
-                Case DataTypeEnum.bool
+                Case DataTypeEnum.tBoolean
                     Dim ColValue As String = ""
                     If UseValueFormat Then
                         ColValue = Format(.Storage.Booleans(RowIndex), .ValueFormat)
@@ -305,19 +305,19 @@ Friend Class TableStructure
                     End If
                     Dim ValueTemp As String = Value
                     Select Case [Operator]
-                        Case TableFilter.FilterOperator.equal
+                        Case FilterOperator.equal
                             ' Compares the text "True" or "False", case-insensitively under Option
                             ' Compare Text.
                             Valid = (ColValue = ValueTemp)
-                        Case TableFilter.FilterOperator.bigger, TableFilter.FilterOperator.smaller, TableFilter.FilterOperator.smallerequal, TableFilter.FilterOperator.biggerequal, TableFilter.FilterOperator.likebegin, TableFilter.FilterOperator.likemid, TableFilter.FilterOperator.likeend
+                        Case FilterOperator.bigger, FilterOperator.smaller, FilterOperator.smallerequal, FilterOperator.biggerequal, FilterOperator.likebegin, FilterOperator.likemid, FilterOperator.likeend
                             Valid = True
                             Invalid = True
                     End Select
                 ' A blob never decides a filter.
-                Case DataTypeEnum.blob
+                Case DataTypeEnum.tByteArray
                     Valid = True
                     Invalid = True
-                Case DataTypeEnum.datetime
+                Case DataTypeEnum.tDate
                     Dim dateUnfiltered As DateTime = .Storage.Dates(RowIndex)
                     Dim ColValue As String = ""
                     ' False converts to 0, so this tests for nonzero ticks. A default date yields
@@ -335,7 +335,7 @@ Friend Class TableStructure
                     Else
                         Valid = Compare(ColValue, ValueTemp, [Operator], Invalid, True)
                     End If
-                Case DataTypeEnum.[long], DataTypeEnum.[byte], DataTypeEnum.[short], DataTypeEnum.[int], DataTypeEnum.[double], DataTypeEnum.[decimal]
+                Case DataTypeEnum.tLong, DataTypeEnum.tByte, DataTypeEnum.tShort, DataTypeEnum.tInteger, DataTypeEnum.tDouble, DataTypeEnum.tDecimal
                     Dim ColValue As String = ""
                     Dim ValueTemp As String = If(Value, "")
                     Dim formatString As String = ""
@@ -343,17 +343,17 @@ Friend Class TableStructure
                         formatString = .ValueFormat
                     End If
                     Select Case .DataType
-                        Case DataTypeEnum.[long]
+                        Case DataTypeEnum.tLong
                             ColValue = Format(.Storage.Longs(RowIndex), formatString)
-                        Case DataTypeEnum.[int]
+                        Case DataTypeEnum.tInteger
                             ColValue = Format(.Storage.Integers(RowIndex), formatString)
-                        Case DataTypeEnum.[short]
+                        Case DataTypeEnum.tShort
                             ColValue = Format(.Storage.Shorts(RowIndex), formatString)
-                        Case DataTypeEnum.[double]
+                        Case DataTypeEnum.tDouble
                             ColValue = Format(.Storage.Doubles(RowIndex), formatString)
-                        Case DataTypeEnum.[decimal]
+                        Case DataTypeEnum.tDecimal
                             ColValue = Format(.Storage.Decimals(RowIndex), formatString)
-                        Case DataTypeEnum.[byte]
+                        Case DataTypeEnum.tByte
                             ColValue = Format(.Storage.Bytes(RowIndex), formatString)
                     End Select
                     If ColValue = "" Then
@@ -361,7 +361,7 @@ Friend Class TableStructure
                     Else
                         Valid = Compare(ColValue, ValueTemp, [Operator], Invalid, True)
                     End If
-                Case DataTypeEnum.id, DataTypeEnum.text
+                Case DataTypeEnum.tUniqueID, DataTypeEnum.tString
                     Dim ColValue As String = ""
                     If UseValueFormat Then
                         ColValue = Format(.Storage.Strings(RowIndex), .ValueFormat)
@@ -370,7 +370,7 @@ Friend Class TableStructure
                     End If
                     Dim ValueTemp As String = If(Value, "")
                     ' An empty id cannot be filtered, but empty text is still compared.
-                    If ColValue = "" AndAlso .DataType = DataTypeEnum.id Then
+                    If ColValue = "" AndAlso .DataType = DataTypeEnum.tUniqueID Then
                         Invalid = True
                     Else
                         Valid = Compare(ColValue, ValueTemp, [Operator], Invalid, True)
@@ -492,28 +492,28 @@ Friend Class TableStructure
         With Columns(Index)
             With .Storage
                 Select Case Columns(Index).DataType
-                    Case DataTypeEnum.[long]
+                    Case DataTypeEnum.tLong
                         V1 = .Longs(Cursor1)
                         V2 = .Longs(Cursor2)
-                    Case DataTypeEnum.[int]
+                    Case DataTypeEnum.tInteger
                         V1 = .Integers(Cursor1)
                         V2 = .Integers(Cursor2)
-                    Case DataTypeEnum.[short]
+                    Case DataTypeEnum.tShort
                         V1 = .Shorts(Cursor1)
                         V2 = .Shorts(Cursor2)
-                    Case DataTypeEnum.[byte]
+                    Case DataTypeEnum.tByte
                         V1 = CInt(.Bytes(Cursor1))
                         V2 = CInt(.Bytes(Cursor2))
-                    Case DataTypeEnum.[double]
+                    Case DataTypeEnum.tDouble
                         V1 = .Doubles(Cursor1)
                         V2 = .Doubles(Cursor2)
-                    Case DataTypeEnum.[decimal]
+                    Case DataTypeEnum.tDecimal
                         V1 = CDbl(.Decimals(Cursor1))
                         V2 = CDbl(.Decimals(Cursor2))
-                    Case DataTypeEnum.datetime
+                    Case DataTypeEnum.tDate
                         V1 = .Dates(Cursor1).Ticks
                         V2 = .Dates(Cursor2).Ticks
-                    Case DataTypeEnum.text
+                    Case DataTypeEnum.tString
                         Dim TextValue1 As String = .Strings(Cursor1)
                         Dim TextValue2 As String = .Strings(Cursor2)
                         ' The end-delimiter char array is built once, on first use.
@@ -573,7 +573,7 @@ Friend Class TableStructure
         With Me.Columns(Index)
             With .Storage
                 Select Case Me.Columns(Index).DataType
-                    Case DataTypeEnum.id, DataTypeEnum.text
+                    Case DataTypeEnum.tUniqueID, DataTypeEnum.tString
                         ' Option Compare Text makes these string operators case-insensitive under
                         ' the current culture.
                         If .Strings(Cursor1) < .Strings(Cursor2) Then
@@ -583,7 +583,7 @@ Friend Class TableStructure
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.[long]
+                    Case DataTypeEnum.tLong
                         If .Longs(Cursor1) < .Longs(Cursor2) Then
                             Return -1
                         ElseIf .Longs(Cursor1) = .Longs(Cursor2) Then
@@ -591,7 +591,7 @@ Friend Class TableStructure
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.[int]
+                    Case DataTypeEnum.tInteger
                         If .Integers(Cursor1) < .Integers(Cursor2) Then
                             Return -1
                         ElseIf .Integers(Cursor1) = .Integers(Cursor2) Then
@@ -599,7 +599,7 @@ Friend Class TableStructure
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.[short]
+                    Case DataTypeEnum.tShort
                         If .Shorts(Cursor1) < .Shorts(Cursor2) Then
                             Return -1
                         ElseIf .Shorts(Cursor1) = .Shorts(Cursor2) Then
@@ -607,7 +607,7 @@ Friend Class TableStructure
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.[byte]
+                    Case DataTypeEnum.tByte
                         If .Bytes(Cursor1) < .Bytes(Cursor2) Then
                             Return -1
                         ElseIf .Bytes(Cursor1) = .Bytes(Cursor2) Then
@@ -615,7 +615,7 @@ Friend Class TableStructure
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.bool
+                    Case DataTypeEnum.tBoolean
                         ' False sorts before True.
                         If Not .Booleans(Cursor1) AndAlso .Booleans(Cursor2) Then
                             Return -1
@@ -624,7 +624,7 @@ Friend Class TableStructure
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.[double]
+                    Case DataTypeEnum.tDouble
                         If .Doubles(Cursor1) < .Doubles(Cursor2) Then
                             Return -1
                         ElseIf .Doubles(Cursor1) = .Doubles(Cursor2) Then
@@ -632,7 +632,7 @@ Friend Class TableStructure
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.[decimal]
+                    Case DataTypeEnum.tDecimal
                         If .Decimals(Cursor1) < .Decimals(Cursor2) Then
                             Return -1
                         ElseIf .Decimals(Cursor1) = .Decimals(Cursor2) Then
@@ -640,7 +640,7 @@ Friend Class TableStructure
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.datetime
+                    Case DataTypeEnum.tDate
                         If .Dates(Cursor1) < .Dates(Cursor2) Then
                             Return -1
                         ElseIf .Dates(Cursor1) = .Dates(Cursor2) Then
@@ -648,7 +648,7 @@ Friend Class TableStructure
                         Else
                             Return 1
                         End If
-                    Case DataTypeEnum.blob
+                    Case DataTypeEnum.tByteArray
                         ' Blobs are ordered by byte length only.
                         If CType(.ByteArrays(Cursor1), Byte()).Length < CType(.ByteArrays(Cursor2), Byte()).Length Then
                             Return -1
@@ -687,7 +687,7 @@ Friend Class TableStructure
                             ' Translated or extracted text compares numerically when both values
                             ' parse as Double, so "9" sorts before "10". Otherwise it falls back
                             ' to a case-insensitive text comparison.
-                            If (Me.Columns(ColumnIndex).RelationType = RelationTypeEnum.Translate OrElse Me.Columns(ColumnIndex).IsExtractedStream) AndAlso Me.Columns(ColumnIndex).DataType = DataTypeEnum.text Then
+                            If (Me.Columns(ColumnIndex).RelationType = RelationTypeEnum.Translate OrElse Me.Columns(ColumnIndex).IsExtractedStream) AndAlso Me.Columns(ColumnIndex).DataType = DataTypeEnum.tString Then
                                 Dim num1 As Double
                                 Dim num2 As Double
                                 If Double.TryParse(.Strings(Cursor1), num1) AndAlso Double.TryParse(.Strings(Cursor2), num2) Then
@@ -710,25 +710,25 @@ Friend Class TableStructure
                             Dim V1 As String
                             Dim V2 As String
                             Select Case Me.Columns(ColumnIndex).DataType
-                                Case DataTypeEnum.[long]
+                                Case DataTypeEnum.tLong
                                     V1 = .Longs(Cursor1)
                                     V2 = .Longs(Cursor2)
-                                Case DataTypeEnum.[int]
+                                Case DataTypeEnum.tInteger
                                     V1 = .Integers(Cursor1)
                                     V2 = .Integers(Cursor2)
-                                Case DataTypeEnum.[short]
+                                Case DataTypeEnum.tShort
                                     V1 = .Shorts(Cursor1)
                                     V2 = .Shorts(Cursor2)
-                                Case DataTypeEnum.[byte]
+                                Case DataTypeEnum.tByte
                                     V1 = .Bytes(Cursor1)
                                     V2 = .Bytes(Cursor2)
-                                Case DataTypeEnum.[double]
+                                Case DataTypeEnum.tDouble
                                     V1 = .Doubles(Cursor1)
                                     V2 = .Doubles(Cursor2)
-                                Case DataTypeEnum.[decimal]
+                                Case DataTypeEnum.tDecimal
                                     V1 = .Decimals(Cursor1)
                                     V2 = .Decimals(Cursor2)
-                                Case DataTypeEnum.datetime
+                                Case DataTypeEnum.tDate
                                     ' False converts to 0, so a date with zero ticks becomes ""
                                     ' and sorts before any real date.
                                     If .Dates(Cursor1).Ticks = False Then
@@ -741,7 +741,7 @@ Friend Class TableStructure
                                     Else
                                         V2 = .Dates(Cursor2)
                                     End If
-                                Case DataTypeEnum.text
+                                Case DataTypeEnum.tString
                                     V1 = .Strings(Cursor1)
                                     V2 = .Strings(Cursor2)
                             End Select
@@ -760,28 +760,28 @@ Friend Class TableStructure
                             Dim V1 As DateTime
                             Dim V2 As DateTime
                             Select Case Me.Columns(ColumnIndex).DataType
-                                Case DataTypeEnum.[long]
+                                Case DataTypeEnum.tLong
                                     V1 = New DateTime(CType(.Longs(Cursor1), Long))
                                     V2 = New DateTime(CType(.Longs(Cursor2), Long))
-                                Case DataTypeEnum.[int]
+                                Case DataTypeEnum.tInteger
                                     V1 = New DateTime(CType(.Integers(Cursor1), Integer))
                                     V2 = New DateTime(CType(.Integers(Cursor2), Integer))
-                                Case DataTypeEnum.[short]
+                                Case DataTypeEnum.tShort
                                     V1 = New DateTime(CType(.Shorts(Cursor1), Int16))
                                     V2 = New DateTime(CType(.Shorts(Cursor2), Int16))
-                                Case DataTypeEnum.[byte]
+                                Case DataTypeEnum.tByte
                                     V1 = New DateTime(CType(.Bytes(Cursor1), Byte))
                                     V2 = New DateTime(CType(.Bytes(Cursor2), Byte))
-                                Case DataTypeEnum.[double]
+                                Case DataTypeEnum.tDouble
                                     V1 = New DateTime(CType(.Doubles(Cursor1), Long))
                                     V2 = New DateTime(CType(.Doubles(Cursor2), Long))
-                                Case DataTypeEnum.[decimal]
+                                Case DataTypeEnum.tDecimal
                                     V1 = New DateTime(CType(.Decimals(Cursor1), Long))
                                     V2 = New DateTime(CType(.Decimals(Cursor2), Long))
-                                Case DataTypeEnum.datetime
+                                Case DataTypeEnum.tDate
                                     V1 = .Dates(Cursor1)
                                     V2 = .Dates(Cursor2)
-                                Case DataTypeEnum.text
+                                Case DataTypeEnum.tString
                                     Dim TextValue1 As String = .Strings(Cursor1)
                                     Dim TextValue2 As String = .Strings(Cursor2)
                                     If TextValue1 <> "" Then
@@ -828,7 +828,7 @@ Friend Class TableStructure
                             t.Start()
                         End If
                     End If
-                    If (Me.Columns(ColumnIndex).RelationType = RelationTypeEnum.Translate OrElse Me.Columns(ColumnIndex).IsExtractedStream) AndAlso Me.Columns(ColumnIndex).DataType = DataTypeEnum.text Then
+                    If (Me.Columns(ColumnIndex).RelationType = RelationTypeEnum.Translate OrElse Me.Columns(ColumnIndex).IsExtractedStream) AndAlso Me.Columns(ColumnIndex).DataType = DataTypeEnum.tString Then
                         ' This path uses IsNumeric and CDbl, while SortCompare uses
                         ' Double.TryParse. The two can disagree on some inputs, so the same data
                         ' may order differently.
@@ -875,17 +875,17 @@ Friend Class TableStructure
             For j = 0 To BaseRowCount - 1
                 With Columns(i)
                     Select Case .DataType
-                        Case DataTypeEnum.[long]
+                        Case DataTypeEnum.tLong
                             bw.Write(Columns(i).Storage.Longs(j))
-                        Case DataTypeEnum.[int]
+                        Case DataTypeEnum.tInteger
                             bw.Write(Columns(i).Storage.Integers(j))
-                        Case DataTypeEnum.[short]
+                        Case DataTypeEnum.tShort
                             bw.Write(Columns(i).Storage.Shorts(j))
-                        Case DataTypeEnum.[byte]
+                        Case DataTypeEnum.tByte
                             bw.Write(Columns(i).Storage.Bytes(j))
-                        Case DataTypeEnum.bool
+                        Case DataTypeEnum.tBoolean
                             bw.Write(Columns(i).Storage.Booleans(j))
-                        Case DataTypeEnum.[decimal]
+                        Case DataTypeEnum.tDecimal
                             Dim bits() As Integer = { _
                              0, 0, 0, 0}
                             ' A decimal is stored as its four Int32 parts from Decimal.GetBits.
@@ -894,9 +894,9 @@ Friend Class TableStructure
                             bw.Write(bits(1))
                             bw.Write(bits(2))
                             bw.Write(bits(3))
-                        Case DataTypeEnum.[double]
+                        Case DataTypeEnum.tDouble
                             bw.Write(Columns(i).Storage.Doubles(j))
-                        Case DataTypeEnum.datetime
+                        Case DataTypeEnum.tDate
                             ' Ticks are written even for the default date (0). The reader restores
                             ' that as the default value.
                             If IsDate(Columns(i).Storage.Dates(j)) Then
@@ -904,7 +904,7 @@ Friend Class TableStructure
                             Else
                                 bw.Write(CType(0, Long))
                             End If
-                        Case DataTypeEnum.text, DataTypeEnum.id
+                        Case DataTypeEnum.tString, DataTypeEnum.tUniqueID
                             ' BinaryWriter cannot write a Nothing string, so "" is written
                             ' instead.
                             If Columns(i).Storage.Strings(j) Is Nothing Then
@@ -912,7 +912,7 @@ Friend Class TableStructure
                             Else
                                 bw.Write(Columns(i).Storage.Strings(j))
                             End If
-                        Case DataTypeEnum.blob
+                        Case DataTypeEnum.tByteArray
                             Try
                                 Dim ba() As Byte = CType(Columns(i).Storage.ByteArrays(j), Byte())
                                 ' Length prefix followed by bytes. An empty blob, a Nothing blob
@@ -935,7 +935,7 @@ Friend Class TableStructure
         Next
 
         'save sort order
-        Dim Filters() As TableFilter.FilterStructure
+        Dim Filters() As FilterStructure
         ' The local Filters hides the field, which is reached only as Me.Filters. Clearing the
         ' filters makes the saved SortOrder cover all BaseRowCount rows in sorted order.
         Filters = Me.Filters
@@ -976,7 +976,7 @@ Friend Class TableStructure
                 .DataType = CType(br.ReadByte(), DataTypeEnum)
                 ' Names ending in _id or _boid, matched case-insensitively, are marked as ID
                 ' columns, as are id-typed columns.
-                If (.Name.EndsWith("_id", StringComparison.InvariantCultureIgnoreCase) OrElse .Name.EndsWith("_boid", StringComparison.InvariantCultureIgnoreCase)) OrElse .DataType = DataTypeEnum.id Then
+                If (.Name.EndsWith("_id", StringComparison.InvariantCultureIgnoreCase) OrElse .Name.EndsWith("_boid", StringComparison.InvariantCultureIgnoreCase)) OrElse .DataType = DataTypeEnum.tUniqueID Then
                     .IDColumn = True
                 End If
                 ' Storage must be allocated before values are read into it.
@@ -987,27 +987,27 @@ Friend Class TableStructure
         For i = 0 To ColumnCount - 1
             With Columns(i)
                 Select Case .DataType
-                    Case DataTypeEnum.[long]
+                    Case DataTypeEnum.tLong
                         For j = 0 To BaseRowCount - 1
                             .Storage.Longs(j) = br.ReadInt64()
                         Next
-                    Case DataTypeEnum.[int]
+                    Case DataTypeEnum.tInteger
                         For j = 0 To BaseRowCount - 1
                             .Storage.Integers(j) = br.ReadInt32()
                         Next
-                    Case DataTypeEnum.[short]
+                    Case DataTypeEnum.tShort
                         For j = 0 To BaseRowCount - 1
                             .Storage.Shorts(j) = br.ReadInt16()
                         Next
-                    Case DataTypeEnum.[byte]
+                    Case DataTypeEnum.tByte
                         For j = 0 To BaseRowCount - 1
                             .Storage.Bytes(j) = br.ReadByte()
                         Next
-                    Case DataTypeEnum.bool
+                    Case DataTypeEnum.tBoolean
                         For j = 0 To BaseRowCount - 1
                             .Storage.Booleans(j) = br.ReadBoolean()
                         Next
-                    Case DataTypeEnum.[decimal]
+                    Case DataTypeEnum.tDecimal
                         Dim bits() As Integer = {0, 0, 0, 0}
                         For j = 0 To BaseRowCount - 1
                             bits(0) = br.ReadInt32()
@@ -1016,11 +1016,11 @@ Friend Class TableStructure
                             bits(3) = br.ReadInt32()
                             .Storage.Decimals(j) = New Decimal(bits)
                         Next
-                    Case DataTypeEnum.[double]
+                    Case DataTypeEnum.tDouble
                         For j = 0 To BaseRowCount - 1
                             .Storage.Doubles(j) = br.ReadDouble()
                         Next
-                    Case DataTypeEnum.datetime
+                    Case DataTypeEnum.tDate
                         Dim ticks As Long
                         For j = 0 To BaseRowCount - 1
                             ticks = br.ReadInt64()
@@ -1032,11 +1032,11 @@ Friend Class TableStructure
                                 .Storage.Dates(j) = New DateTime(ticks)
                             End If
                         Next
-                    Case DataTypeEnum.text, DataTypeEnum.id
+                    Case DataTypeEnum.tString, DataTypeEnum.tUniqueID
                         For j = 0 To BaseRowCount - 1
                             .Storage.Strings(j) = br.ReadString()
                         Next
-                    Case DataTypeEnum.blob
+                    Case DataTypeEnum.tByteArray
                         Dim byteCount As Integer
                         For j = 0 To BaseRowCount - 1
                             byteCount = br.ReadInt32()
@@ -1050,7 +1050,7 @@ Friend Class TableStructure
 
         ' Conversion runs only when the caller asks for it and the portal reports it as required.
         ' Each column's policy is looked up by name.
-        If doTimeZoneConversion AndAlso Portal.CurrentInstance.TimeZoneConversion IsNot Nothing AndAlso Portal.CurrentInstance.TimeZoneConversion.IsRequired Then
+        If doTimeZoneConversion AndAlso Portal.CurrentInstance?.TimeZoneConversion IsNot Nothing AndAlso Portal.CurrentInstance.TimeZoneConversion.IsRequired Then
             'timezone conversion
             Dim originalDates As New Dictionary(Of Long, DateTime)
             For i = 0 To ColumnCount - 1
@@ -1098,8 +1098,8 @@ Friend Class TableStructure
         ' Columns configured as binary-persisted text but stored under another type are turned
         ' into text from their bytes.
         For i = 0 To ColumnCount - 1
-            If Portal.CurrentInstance.ConfigurationInfo.IsBinaryPersistedTextColumn(Columns(i).Name) AndAlso Columns(i).DataType <> DataTypeEnum.text Then
-                Columns(i).DataType = DataTypeEnum.text
+            If Portal.CurrentInstance IsNot Nothing AndAlso Portal.CurrentInstance.ConfigurationInfo IsNot Nothing AndAlso Portal.CurrentInstance.ConfigurationInfo.IsBinaryPersistedTextColumn(Columns(i).Name) AndAlso Columns(i).DataType <> DataTypeEnum.tString Then
+                Columns(i).DataType = DataTypeEnum.tString
                 Columns(i).SetCapacity(RowCapacity)
                 With Columns(i)
                     For j = 0 To BaseRowCount - 1
@@ -1216,13 +1216,13 @@ Friend Class TableStructure
                 Return m_OriginalDates((CLng(colIndex) << 32) + index)
             Else
                 Select Case Me.m_T.Columns(colIndex).DataType
-                    Case DataTypeEnum.datetime
+                    Case DataTypeEnum.tDate
                         Return Me.m_T.Columns(colIndex).Storage.Dates(index)
-                    Case DataTypeEnum.int
+                    Case DataTypeEnum.tInteger
                         Return Me.m_T.Columns(colIndex).Storage.Integers(index)
-                    Case DataTypeEnum.long
+                    Case DataTypeEnum.tLong
                         Return Me.m_T.Columns(colIndex).Storage.Longs(index)
-                    Case DataTypeEnum.bool
+                    Case DataTypeEnum.tBoolean
                         Return Me.m_T.Columns(colIndex).Storage.Booleans(index)
                     ' Only datetime, int, long and bool columns can be read through this accessor.
                     ' Any other type throws.

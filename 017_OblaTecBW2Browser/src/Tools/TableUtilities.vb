@@ -1,6 +1,7 @@
 Option Compare Text
 
 Imports System.Globalization
+Imports OblaTec.BW2Global
 Imports OblaTec.BW2Browser.Forms
 Imports OblaTec.BW2Global.DataTypeEnum
 
@@ -19,24 +20,24 @@ Namespace Tools
             End If
             ' The ID column must exist, but the parent, level and order columns are created as
             ' integer columns when absent.
-            Dim IDCol As Integer = Table.Columns(IDColumn).Index
+            Dim IDCol As Integer = Table.Columns.Column(IDColumn).Index
             Dim ParentCol As Integer
             If Table.Columns(ParentColumn) Then
-                ParentCol = Table.Columns(ParentColumn).Index
+                ParentCol = Table.Columns.Column(ParentColumn).Index
             Else
-                ParentCol = Table.Columns.Add(ParentColumn, eBC_DataTypeEnum.otInteger).Index
+                ParentCol = Table.Columns.Add(ParentColumn, DataTypeEnum.tInteger).Index
             End If
             Dim LevelCol As Integer
             If Table.Columns(LevelColumn) Then
-                LevelCol = Table.Columns(LevelColumn).Index
+                LevelCol = Table.Columns.Column(LevelColumn).Index
             Else
-                LevelCol = Table.Columns.Add(LevelColumn, eBC_DataTypeEnum.otInteger).Index
+                LevelCol = Table.Columns.Add(LevelColumn, DataTypeEnum.tInteger).Index
             End If
             Dim OrderCol As Integer
             If Table.Columns(OrderColumn) Then
-                OrderCol = Table.Columns(OrderColumn).Index
+                OrderCol = Table.Columns.Column(OrderColumn).Index
             Else
-                OrderCol = Table.Columns.Add(OrderColumn, eBC_DataTypeEnum.otInteger).Index
+                OrderCol = Table.Columns.Add(OrderColumn, DataTypeEnum.tInteger).Index
             End If
 
             Dim ht As New Hashtable, TopList As New ArrayList
@@ -115,7 +116,7 @@ Namespace Tools
             Table.SortIndexes.Sort()
 
             If Table.Columns("BW2WBSCode") = False Then
-                Table.Columns.Add("BW2WBSCode", otTextString)
+                Table.Columns.Add("BW2WBSCode", DataTypeEnum.tString)
             End If
 
             'BUILD TREE
@@ -128,24 +129,24 @@ Namespace Tools
                 OrderColumn = Table.ComputedOrderColumn
             End If
 
-            Dim IDCol As Integer = Table.Columns(IDColumn).Index
+            Dim IDCol As Integer = Table.Columns.Column(IDColumn).Index
             Dim ParentCol As Integer
             If Table.Columns(ParentColumn) Then
-                ParentCol = Table.Columns(ParentColumn).Index
+                ParentCol = Table.Columns.Column(ParentColumn).Index
             Else
-                ParentCol = Table.Columns.Add(ParentColumn, eBC_DataTypeEnum.otInteger).Index
+                ParentCol = Table.Columns.Add(ParentColumn, DataTypeEnum.tInteger).Index
             End If
             Dim LevelCol As Integer
             If Table.Columns(LevelColumn) Then
-                LevelCol = Table.Columns(LevelColumn).Index
+                LevelCol = Table.Columns.Column(LevelColumn).Index
             Else
-                LevelCol = Table.Columns.Add(LevelColumn, eBC_DataTypeEnum.otInteger).Index
+                LevelCol = Table.Columns.Add(LevelColumn, DataTypeEnum.tInteger).Index
             End If
             Dim OrderCol As Integer
             If Table.Columns(OrderColumn) Then
-                OrderCol = Table.Columns(OrderColumn).Index
+                OrderCol = Table.Columns.Column(OrderColumn).Index
             Else
-                OrderCol = Table.Columns.Add(OrderColumn, eBC_DataTypeEnum.otInteger).Index
+                OrderCol = Table.Columns.Add(OrderColumn, DataTypeEnum.tInteger).Index
             End If
 
             Dim ht As New Hashtable, TopList As New ArrayList

@@ -319,7 +319,7 @@ Public Class TagReplacer
                 Dim Item As Long = CLng(ItemX)
                 Try
                     If Item <> 0 Then
-                        Dim I As BusinessObjects.BusinessItem = m_BItem.OpenItem(Item, BusinessObjects.BusinessItem.OpenStyle.Normal, Nothing)
+                        Dim I As BusinessObjects.BusinessItem = m_BItem.OpenItem(Item, BusinessObjects.BusinessItem.OpenStyle.Normal, boi:=Nothing)
                         If Not I Is Nothing Then
                             m_Items.Add(Name, I)
                             Flag = False

@@ -159,50 +159,50 @@ Namespace Tools
       ' converting "".
       If Value = "" Then
         Select Case Column.DataType
-          Case BW2Global.DataTypeEnum.dtBoolean
+          Case BW2Global.DataTypeEnum.tBoolean
             Column.Storage.Booleans(StorageIndex) = False
-          Case BW2Global.DataTypeEnum.dtByte
+          Case BW2Global.DataTypeEnum.tByte
             Column.Storage.Bytes(StorageIndex) = Nothing
-          Case BW2Global.DataTypeEnum.dtByteArray
+          Case BW2Global.DataTypeEnum.tByteArray
             Column.Storage.ByteArrays(StorageIndex) = Nothing
-          Case BW2Global.DataTypeEnum.dtDate
+          Case BW2Global.DataTypeEnum.tDate
             Column.Storage.Dates(StorageIndex) = Nothing
-          Case BW2Global.DataTypeEnum.dtDecimal
+          Case BW2Global.DataTypeEnum.tDecimal
             Column.Storage.Decimals(StorageIndex) = Nothing
-          Case BW2Global.DataTypeEnum.dtDouble
+          Case BW2Global.DataTypeEnum.tDouble
             Column.Storage.Doubles(StorageIndex) = Nothing
-          Case BW2Global.DataTypeEnum.dtInteger
+          Case BW2Global.DataTypeEnum.tInteger
             Column.Storage.Integers(StorageIndex) = Nothing
-          Case BW2Global.DataTypeEnum.dtLong
+          Case BW2Global.DataTypeEnum.tLong
             Column.Storage.Longs(StorageIndex) = Nothing
-          Case BW2Global.DataTypeEnum.dtShort
+          Case BW2Global.DataTypeEnum.tShort
             Column.Storage.Shorts(StorageIndex) = Nothing
-          Case BW2Global.DataTypeEnum.dtString, BW2Global.DataTypeEnum.dtText
+          Case BW2Global.DataTypeEnum.tString, BW2Global.DataTypeEnum.tString
             Column.Storage.Strings(StorageIndex) = ""
         End Select
       Else
         Select Case Column.DataType
-          Case BW2Global.DataTypeEnum.dtBoolean
+          Case BW2Global.DataTypeEnum.tBoolean
             ' Other values rely on implicit conversion from String, so a value that does not
             ' convert throws to the caller.
             Column.Storage.Booleans(StorageIndex) = Value
-          Case BW2Global.DataTypeEnum.dtByte
+          Case BW2Global.DataTypeEnum.tByte
             Column.Storage.Bytes(StorageIndex) = Value
-          Case BW2Global.DataTypeEnum.dtByteArray
+          Case BW2Global.DataTypeEnum.tByteArray
             Column.Storage.ByteArrays(StorageIndex) = TextConverter.TextToByteArray(CStr(Value))
-          Case BW2Global.DataTypeEnum.dtDate
+          Case BW2Global.DataTypeEnum.tDate
             Column.Storage.Dates(StorageIndex) = Value
-          Case BW2Global.DataTypeEnum.dtDecimal
+          Case BW2Global.DataTypeEnum.tDecimal
             Column.Storage.Decimals(StorageIndex) = Value
-          Case BW2Global.DataTypeEnum.dtDouble
+          Case BW2Global.DataTypeEnum.tDouble
             Column.Storage.Doubles(StorageIndex) = Value
-          Case BW2Global.DataTypeEnum.dtInteger
+          Case BW2Global.DataTypeEnum.tInteger
             Column.Storage.Integers(StorageIndex) = Value
-          Case BW2Global.DataTypeEnum.dtLong
+          Case BW2Global.DataTypeEnum.tLong
             Column.Storage.Longs(StorageIndex) = Value
-          Case BW2Global.DataTypeEnum.dtShort
+          Case BW2Global.DataTypeEnum.tShort
             Column.Storage.Shorts(StorageIndex) = Value
-          Case BW2Global.DataTypeEnum.dtString, BW2Global.DataTypeEnum.dtText
+          Case BW2Global.DataTypeEnum.tString, BW2Global.DataTypeEnum.tString
             Column.Storage.Strings(StorageIndex) = Value
         End Select
       End If
@@ -299,22 +299,22 @@ Namespace Tools
         Dim skipTranslation As Boolean = False
         Dim isColumnCopy As Boolean = False
         Select Case DataType
-          Case BW2Global.DataTypeEnum.dtInteger
+          Case BW2Global.DataTypeEnum.tInteger
             ID = Integers(i)
             ' LastID starts at 0, so a leading ID of 0 counts as a repeat and gets the empty
             ' DisplayName, the same text GetTranslated returns for 0.
             isColumnCopy = (ID = LastID)
-          Case BW2Global.DataTypeEnum.dtLong
+          Case BW2Global.DataTypeEnum.tLong
             ID = Longs(i)
             isColumnCopy = (ID = LastID)
-          Case BW2Global.DataTypeEnum.dtString
+          Case BW2Global.DataTypeEnum.tString
             ' Option Compare Text makes this comparison case-insensitive, so GUIDs that differ
             ' only in case count as a repeat of the row above.
             isColumnCopy = (i >= 1 AndAlso Strings(i) = Strings(i - 1))
             If Not isColumnCopy Then
               ID = Column.Portal.ConfigurationInfo.GetIDFromGUID(Strings(i))
             End If
-          Case BW2Global.DataTypeEnum.dtText
+          Case BW2Global.DataTypeEnum.tString
             skipTranslation = True
             Dim values As String = Strings(i)
             If values <> "" Then
@@ -569,11 +569,11 @@ Namespace Tools
 
       For i As Integer = m_FromRowIndex To m_ToRowIndex
         Select Case m_Columns(m_ParentIndex).DataType
-          Case BW2Global.DataTypeEnum.dtInteger
+          Case BW2Global.DataTypeEnum.tInteger
             ID = m_Columns(m_ParentIndex).Storage.Integers(i)
-          Case BW2Global.DataTypeEnum.dtLong
+          Case BW2Global.DataTypeEnum.tLong
             ID = m_Columns(m_ParentIndex).Storage.Longs(i)
-          Case BW2Global.DataTypeEnum.dtString
+          Case BW2Global.DataTypeEnum.tString
             ID = Column.Portal.ConfigurationInfo.GetIDFromGUID(m_Columns(m_ParentIndex).Storage.Strings(i))
         End Select
         Try

@@ -1,6 +1,6 @@
 Imports System.IO
 
-Namespace SolmeTia
+Namespace Global.OblaTec.BW2Browser
 ''' <summary>
 ''' A read-only stream over an in-memory request body that reports each read to a progress callback.
 ''' </summary>

@@ -14,8 +14,8 @@ Namespace Controls.Design
       End Sub
 
       Protected Overrides Sub OnCreate()
-         Properties.Add("IDSource", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("IDSourceType", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("IDSource", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("IDSourceType", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
          Dim ListItems As New Tools.ListItems(True)
          ListItems.Add(0L, "FormHostCreate")
          ListItems.Add(1L, "FormHostOpen")
@@ -26,11 +26,11 @@ Namespace Controls.Design
          ' The list is attached only after "IDSourceType" has been added, because the indexer
          ' looks the property up by that name.
          Properties("IDSourceType").ListItems = ListItems
-         Properties.Add("ShowToolBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowStatusBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowAttachments", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowNavigator", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("StaticItemGUID", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("ShowToolBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowStatusBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowAttachments", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowNavigator", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("StaticItemGUID", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
       End Sub
 
    End Class
@@ -48,28 +48,28 @@ Namespace Controls.Design
       End Sub
 
       Protected Overrides Sub OnCreate()
-         Properties.Add("AllowMaximize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0) 'Can be maximize
-         Properties.Add("AllowMinimize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0) 'Can be minimize
-         Properties.Add("AllowHide", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0) 'Can be hide
-         Properties.Add("AllowSizeHorizontal", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("AllowSizeVertical", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowMenu", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0) 'Display the menu bar
-         Properties.Add("ShowToolBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0) 'Display the tool bar
-         Properties.Add("ShowStatusBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0) 'Display the status bar
-         Properties.Add("ShowActionHistoryBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0) 'Display the action bar
-         Properties.Add("ShowNavigator", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowAttachments", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("AllowMaximize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0) 'Can be maximize
+         Properties.Add("AllowMinimize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0) 'Can be minimize
+         Properties.Add("AllowHide", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0) 'Can be hide
+         Properties.Add("AllowSizeHorizontal", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("AllowSizeVertical", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowMenu", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0) 'Display the menu bar
+         Properties.Add("ShowToolBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0) 'Display the tool bar
+         Properties.Add("ShowStatusBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0) 'Display the status bar
+         Properties.Add("ShowActionHistoryBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0) 'Display the action bar
+         Properties.Add("ShowNavigator", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowAttachments", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
          'Form size
-         Properties.Add("FormSize.Width", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("FormSize.Height", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("FormSize.Width", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("FormSize.Height", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
          'Form min size
-         Properties.Add("FormMinSize.Width", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("FormMinSize.Height", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("FormMinSize.Width", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("FormMinSize.Height", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
          ' The style choices run from 1 to 9 with no entry for 0.
-         Properties.Add("Style", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("Style", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
          Dim ListItems As New Tools.ListItems(True)
          ' Each style entry takes a third argument besides its code and key. The other lists in
          ' this file pass only two.
@@ -84,16 +84,16 @@ Namespace Controls.Design
          ListItems.Add(9, "FormHostFormstyle9", "FormStyle9")
          Properties("Style").ListItems = ListItems
 
-         Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-         Properties.Add("ButtonOK", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ButtonCancel", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ButtonNone", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("ButtonOK", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ButtonCancel", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ButtonNone", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-         Properties.Add("AllowVerticalSplitterMinimize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("AllowHorizontalSplitterMinimize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("AllowVerticalSplitterMaximize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("AllowHorizontalSplitterMaximize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("AllowVerticalSplitterMinimize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("AllowHorizontalSplitterMinimize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("AllowVerticalSplitterMaximize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("AllowHorizontalSplitterMaximize", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
       End Sub
 
@@ -122,12 +122,12 @@ Namespace Controls.Design
          ' define. Reusing a base name here would add it a second time.
          MyBase.OnCreate()
          ' CaptionKey is added here because EditFormhostItem does not define it.
-         Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("PictureID", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowTitleBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowIcon", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowText", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowCollapsedButton", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("PictureID", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowTitleBar", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowIcon", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowText", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowCollapsedButton", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
       End Sub
 
@@ -142,9 +142,9 @@ Namespace Controls.Design
       Sub New()
       End Sub
       Protected Overrides Sub OnCreate()
-         Properties.Add("ToolBarVisible", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowAddRemove", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("ShowUpDown", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("ToolBarVisible", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowAddRemove", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("ShowUpDown", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
       End Sub
    End Class
 
@@ -158,29 +158,29 @@ Namespace Controls.Design
       Sub New()
       End Sub
       Protected Overrides Sub OnCreate()
-         Properties.Add("SmallIconSize", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("LargeIconSize", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("HorizonDistance", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("DistanceFromIconToEffect", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("SmallIconSize", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("LargeIconSize", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("HorizonDistance", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("DistanceFromIconToEffect", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
          Dim ListItems As New Tools.ListItems(True)
          ' Vertical alignment codes are 0 for Top, 1 for Middle and 2 for Bottom.
          ListItems.Add(0, "Top")
          ListItems.Add(1, "Middle")
          ListItems.Add(2, "Bottom")
-         Properties.Add("VerticalAlignment", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("VerticalAlignment", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
          ' The list is built before the property but attached only after the Add, since the name
          ' lookup needs the property to exist.
          Properties("VerticalAlignment").ListItems = ListItems
 
-         Properties.Add("EffectName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("SubStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("Magnification", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("EffectName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("SubStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("Magnification", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
          ' Property names are string keys, so any code that reads this property must use exactly
          ' this spelling.
-         Properties.Add("SmoothMagnitification", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("DrawBoard", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
-         Properties.Add("DrawBackground", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.tData, 0)
+         Properties.Add("SmoothMagnitification", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("DrawBoard", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+         Properties.Add("DrawBackground", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
 
       End Sub

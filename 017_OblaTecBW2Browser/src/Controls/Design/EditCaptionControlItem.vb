@@ -7,7 +7,7 @@ Public Class EditCaptionControlItem
     Inherits EditControlItem
 
     Protected Overrides Sub OnCreate()
-        Properties.Add("PropertyName", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("PropertyName", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
         Dim miTextFormat As ListItems
         ' TextFormat is never assigned, so it reaches the ListItems constructor at its default
@@ -16,14 +16,14 @@ Public Class EditCaptionControlItem
         miTextFormat = New ListItems(TextFormat, True)
         ' The list can only be attached after Add, because Properties.Item looks up an entry that
         ' must already exist.
-        Properties.Add("TextFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("TextFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         Properties.Item("TextFormat").ListItems = miTextFormat
 
-        Properties.Add("Hidden", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("Hidden", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-        Properties.Add("DefaultType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("DefaultType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-        Properties.Add("CaptionWidth", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("CaptionWidth", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
     End Sub
 

@@ -9,70 +9,70 @@ Public Class EditChartItem
 
     Protected Overrides Sub OnCreate()
         ' Style holds one of the integer keys from GetStyleList, 0 or 1.
-        Properties.Add("Style", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("Style", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         Properties("Style").ListItems = GetStyleList()
-        Properties.Add("liChartSeries", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("liChartSeries", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
         ' Eigenschaften vom Typ Chart.Series
 
         'Query to retrieve Series
-        Properties.Add("ChartSQLSelect", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartSQLWhere", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartSQLGroupBy", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartSQLHaving", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartSQLOrderBy", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartSQLSelect", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartSQLWhere", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartSQLGroupBy", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartSQLHaving", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartSQLOrderBy", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-        Properties.Add("ChartColumnType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartColumnCaptionKey", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartColumnValueFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartColumnTransFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartColumnRelatedColumns", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartSerieCaptionKey", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartEnabled", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartColumnType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartColumnCaptionKey", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartColumnValueFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartColumnTransFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartColumnRelatedColumns", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartSerieCaptionKey", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartEnabled", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-        Properties.Add("liChartRenderer", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("liChartInscr", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartLineWidth", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartSerieLegendVisible", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("liChartRenderer", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("liChartInscr", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartLineWidth", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartSerieLegendVisible", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-        Properties.Add("liChartColorPalette", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartTransparencyValue", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("liChartColorPalette", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartTransparencyValue", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
         ' Eigenschaften vom Typ ChartAxes.Axis
 
-        Properties.Add("ChartAxisVisible", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartAxisMajorGridlines", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartAxisAutomatic", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartAxisAutoFrom0", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartAxisMax", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartAxisMin", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartAxisType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartAxisVisible", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartAxisMajorGridlines", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartAxisAutomatic", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartAxisAutoFrom0", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartAxisMax", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartAxisMin", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartAxisType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         ' Each list is attached right after its Add, since Properties.Item needs the entry to
         ' exist first.
         Properties.Item("ChartAxisType").ListItems = GetAxisTypeList()
 
         ' Eigenschaften vom Typ Chart.TimeScale
 
-        Properties.Add("TimeScaleAxisValueFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("TimeScaleAxisValueFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.ctNormal, 0)
         Properties.Item("TimeScaleAxisValueFormat").ListItems = GetDateFormatList()
 
-        Properties.Add("TimeScaleLegendSQL", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("TimeScaleLegendValueFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("TimeScaleLegendSQL", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("TimeScaleLegendValueFormat", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, Infos.PropertyInfo.ContentType.ctNormal, 0)
         Properties.Item("TimeScaleLegendValueFormat").ListItems = GetTransFormatList()
 
-        Properties.Add("ChartTitle", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartTitleFontSize", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("liChartTitleFontStyle", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("liChartTitleFontFamily", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTitle", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartTitleFontSize", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("liChartTitleFontStyle", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("liChartTitleFontFamily", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-        Properties.Add("ChartTBVisible", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartTBHidePageSeries", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartTBHidePageAxis", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartTBHidePageCommon", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartTBHideSubContainerLegend", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartTBHideSubContainerColorPalette", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartTBHideSubContainerRenderer", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("ChartTBShowFilters", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("ChartTBVisible", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartTBHidePageSeries", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartTBHidePageAxis", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartTBHidePageCommon", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartTBHideSubContainerLegend", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartTBHideSubContainerColorPalette", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartTBHideSubContainerRenderer", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("ChartTBShowFilters", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
     End Sub
 
@@ -84,19 +84,19 @@ Public Class EditChartItem
     Protected Overrides Sub OnLayout()
         MyBase.OnLayout()
         If Host.ControlNames.ContainsKey("ChartSerieSelect") Then
-            Host.Item("ChartSerieSelect").ContainsSQL = True
+            Host.Control("ChartSerieSelect").ContainsSQL = True
         End If
         If Host.ControlNames.ContainsKey("ChartSerieWhere") Then
-            Host.Item("ChartSerieWhere").ContainsSQL = True
+            Host.Control("ChartSerieWhere").ContainsSQL = True
         End If
         If Host.ControlNames.ContainsKey("ChartSerieGroupBy") Then
-            Host.Item("ChartSerieGroupBy").ContainsSQL = True
+            Host.Control("ChartSerieGroupBy").ContainsSQL = True
         End If
         If Host.ControlNames.ContainsKey("ChartSerieHaving") Then
-            Host.Item("ChartSerieHaving").ContainsSQL = True
+            Host.Control("ChartSerieHaving").ContainsSQL = True
         End If
         If Host.ControlNames.ContainsKey("ChartSerieOrderBy") Then
-            Host.Item("ChartSerieOrderBy").ContainsSQL = True
+            Host.Control("ChartSerieOrderBy").ContainsSQL = True
         End If
 
     End Sub

@@ -305,8 +305,8 @@ Namespace Controls.Design
             ' exists.
             If Host IsNot Nothing Then
                 Dim tb As New Table
-                tb.Columns.Add("From", BW2Global.DataTypeEnum.tdtString)
-                tb.Columns.Add("To", BW2Global.DataTypeEnum.tdtString)
+                tb.Columns.Add("From", BW2Global.DataTypeEnum.tString)
+                tb.Columns.Add("To", BW2Global.DataTypeEnum.tString)
 
                 ' SQLReplace holds pairs as From[{,}]To, separated by [{;}]. For example, rows
                 ' (A,B) and (C,D) give "A[{,}]B[{;}]C[{,}]D". Split treats each marker as one

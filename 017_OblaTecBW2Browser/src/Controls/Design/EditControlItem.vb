@@ -1,3 +1,4 @@
+Imports OblaTec.BW2Browser.Controls.Design.EditControlMethods
 Imports OblaTec.BW2Browser.Forms
 
 Namespace Controls.Design
@@ -172,7 +173,7 @@ Namespace Controls.Design
             Dim B As Button
             Dim CP As CaptionControl
 
-            If Host.Style <> FormHost.StyleEnum.MaintenanceForm Then Host.Style = FormHost.StyleEnum.MaintenanceForm
+            If Host.Style <> FormHostStyle.SingleBox Then Host.Style = FormHostStyle.SingleBox
 
             Host.Containers.Add(Nothing)
 

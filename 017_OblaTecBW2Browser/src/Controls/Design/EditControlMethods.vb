@@ -9,9 +9,9 @@ Namespace Controls.Design
         Public Shared BoolWidth As Integer = 107
 
         Public Shared Sub AddSecurityFields(tb As Table)
-            tb.Columns.Add("Role_Guid", Global.OblaTec.BW2Global.DataTypeEnum.GUID)
-            tb.Columns.Add("Access", Global.OblaTec.BW2Global.DataTypeEnum.[Integer])
-            tb.Columns.Add("SQLStatement", Global.OblaTec.BW2Global.DataTypeEnum.Memo)
+            tb.Columns.Add("Role_Guid", Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID)
+            tb.Columns.Add("Access", Global.OblaTec.BW2Global.DataTypeEnum.tInteger)
+            tb.Columns.Add("SQLStatement", Global.OblaTec.BW2Global.DataTypeEnum.tString)
         End Sub
 
         Public Shared Function IsPropertyAbleToBrowse(Browesable As IBrowseable, BOInfos As BusinessObjectInfos, PropertyName As String) As Boolean

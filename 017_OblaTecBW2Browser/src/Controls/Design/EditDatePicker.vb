@@ -8,20 +8,20 @@ Public Class EditDatePicker
     Inherits EditControlItem
 
     Protected Overrides Sub OnCreate()
-        Properties.Add("SelectionType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("SelectionType", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         ' Keys 0, 1 and 2 are the integer values SelectionType holds.
         Dim miSelectionType As New ListItems(False)
         miSelectionType.Add(0, "Single")
         miSelectionType.Add(1, "TimeSpan")
         miSelectionType.Add(2, "Week")
         Properties.Item("SelectionType").ListItems = miSelectionType
-        Properties.Add("SelectionTypeWeekCount", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("RememberSelection", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("RelatedCalendar", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("SelectionTypeWeekCount", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("RememberSelection", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("RelatedCalendar", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-        Properties.Add("RuleSQLStatement", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
-        Properties.Add("RuleBold", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.Sql, 0)
-        Properties.Add("RuleBGColor", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, Infos.PropertyInfo.ContentType.Unspecified, 0)
+        Properties.Add("RuleSQLStatement", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("RuleBold", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("RuleBGColor", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
     End Sub
 
 
@@ -32,7 +32,7 @@ Public Class EditDatePicker
     Protected Overrides Sub OnLayout()
         MyBase.OnLayout()
         If Host.ControlNames.ContainsKey("RTFSQLStatement") Then
-            Host.Item("RTFSQLStatement").ContainsSQL = True
+            Host.Control("RTFSQLStatement").ContainsSQL = True
         End If
     End Sub
 

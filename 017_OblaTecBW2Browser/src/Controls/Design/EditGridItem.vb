@@ -106,7 +106,7 @@ Namespace Controls.Design
             BP.Add("ColumnCaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
             BP.Add("FullTranslateStatement", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
             BP.Add("TranslationPrefix", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
-            BP.Add("PictureKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.Icon)
+            BP.Add("PictureKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctPictureName)
             BP.Add("ColumnWidth", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 
             BP.Add("PrefixIconColumn", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True)
@@ -153,10 +153,10 @@ Namespace Controls.Design
             BP.Add("RuleColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True)
             BP.Add("RuleBGColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True)
             BP.Add("RuleFrameColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True)
-            BP.Add("RuleBold", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.triStateYesNo)
-            BP.Add("RuleItalic", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.triStateYesNo)
-            BP.Add("RuleUnderline", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.triStateYesNo)
-            BP.Add("RuleStrikethru", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.triStateYesNo)
+            BP.Add("RuleBold", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctTriState)
+            BP.Add("RuleItalic", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctTriState)
+            BP.Add("RuleUnderline", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctTriState)
+            BP.Add("RuleStrikethru", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctTriState)
             BP.Add("RuleApplyColumn", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True)
 
             BP.Add("ListFilterStatement", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
@@ -267,10 +267,10 @@ Namespace Controls.Design
             ' The column names must match those re-created by the DefVals setter and read by the
             ' Changed handler.
             m_tbDefaultValues.RaiseValueChanged = True
-            m_tbDefaultValues.Columns.Add("ObjectName", DataTypeEnum.String)
-            m_tbDefaultValues.Columns.Add("ObjectGUID", DataTypeEnum.String)
-            m_tbDefaultValues.Columns.Add("Name", DataTypeEnum.String)
-            m_tbDefaultValues.Columns.Add("Value", DataTypeEnum.String)
+            m_tbDefaultValues.Columns.Add("ObjectName", DataTypeEnum.tString)
+            m_tbDefaultValues.Columns.Add("ObjectGUID", DataTypeEnum.tString)
+            m_tbDefaultValues.Columns.Add("Name", DataTypeEnum.tString)
+            m_tbDefaultValues.Columns.Add("Value", DataTypeEnum.tString)
         End Sub
 
         ''' <summary>
@@ -289,10 +289,10 @@ Namespace Controls.Design
                 ' value straight back into ODV.m_Values. They are switched on again only at the
                 ' end of the setter.
                 m_tbDefaultValues.RaiseValueChanged = False
-                m_tbDefaultValues.Columns.Add("ObjectName", DataTypeEnum.String)
-                m_tbDefaultValues.Columns.Add("ObjectGUID", DataTypeEnum.String)
-                m_tbDefaultValues.Columns.Add("Name", DataTypeEnum.String)
-                m_tbDefaultValues.Columns.Add("Value", DataTypeEnum.String)
+                m_tbDefaultValues.Columns.Add("ObjectName", DataTypeEnum.tString)
+                m_tbDefaultValues.Columns.Add("ObjectGUID", DataTypeEnum.tString)
+                m_tbDefaultValues.Columns.Add("Name", DataTypeEnum.tString)
+                m_tbDefaultValues.Columns.Add("Value", DataTypeEnum.tString)
                 Dim r As Integer = 0
                 ' Builds one table row per name per object, with r as a running row index across
                 ' all objects. Example: two objects with 2 and 3 names give rows 0-1 for the first
@@ -334,7 +334,7 @@ Namespace Controls.Design
 
                 ' Before the item is hosted there is no "TGDefaultValues" grid to refresh.
                 If Me.Host IsNot Nothing Then
-                    CType(Me.Host.Item("TGDefaultValues"), TreeGrid).RefreshData()
+                    CType(Me.Host.Control("TGDefaultValues"), TreeGrid).RefreshData()
                 End If
 
 
@@ -363,7 +363,7 @@ Namespace Controls.Design
             MyBase.OnLayout()
             ' Binds the default-values table to the grid and puts the EditDefault menu into a new
             ' toolbar cell.
-            With CType(Me.Host.Item("TGDefaultValues"), TreeGrid)
+            With CType(Me.Host.Control("TGDefaultValues"), TreeGrid)
                 Dim tbc As Integer = .ToolBar.AddCell(False)
 
                 .InnerTable = m_tbDefaultValues
@@ -374,11 +374,11 @@ Namespace Controls.Design
             ' layout.
             On Error Resume Next
 
-            Me.Host.Item("InputFilterStatement").ContainsSQL = True
-            Me.Host.Item("InputSQLWhere").ContainsSQL = True
-            Me.Host.Item("InputSQLStatement").ContainsSQL = True
-            Me.Host.Item("InputSQLHaving").ContainsSQL = True
-            Me.Host.Item("InputRuleValue1").ContainsSQL = True
+            Me.Host.Control("InputFilterStatement").ContainsSQL = True
+            Me.Host.Control("InputSQLWhere").ContainsSQL = True
+            Me.Host.Control("InputSQLStatement").ContainsSQL = True
+            Me.Host.Control("InputSQLHaving").ContainsSQL = True
+            Me.Host.Control("InputRuleValue1").ContainsSQL = True
 
         End Sub
 
@@ -390,7 +390,7 @@ Namespace Controls.Design
         Private Sub m_tbDefaultValues_Changed(ByVal RowIndex As Integer, ByVal ColIndex As Integer) Handles m_tbDefaultValues.Changed
             ' Only edits to the "Value" cell of an existing row are written back. Changes to any
             ' other column, or with an out-of-range index, are ignored.
-            If RowIndex >= 0 AndAlso RowIndex <= m_tbDefaultValues.RowCount - 1 AndAlso ColIndex >= 0 AndAlso ColIndex <= m_tbDefaultValues.Columns.Count - 1 AndAlso ColIndex = m_tbDefaultValues.Columns("Value").Index Then
+            If RowIndex >= 0 AndAlso RowIndex <= m_tbDefaultValues.RowCount - 1 AndAlso ColIndex >= 0 AndAlso ColIndex <= m_tbDefaultValues.Columns.Count - 1 AndAlso ColIndex = m_tbDefaultValues.Columns.Column("Value").Index Then
                 Dim ObjectGUID As String = CType(m_tbDefaultValues.GetValue(RowIndex, "ObjectGUID"), String)
                 Dim Name As String = CType(m_tbDefaultValues.GetValue(RowIndex, "Name"), String)
                 Dim Value As String = CType(m_tbDefaultValues.GetValue(RowIndex, "Value"), String)
@@ -440,12 +440,12 @@ Namespace Controls.Design
                 CType(edvItem, EditDefaultValueItem).ParentObjectGUID = Me.m_TG.Container.BusinessItem.BusinessObject.GUID
                 edvItem.ShowDialog()
                 If Me.Host IsNot Nothing Then
-                    Me.Host.Item("TGDefaultValues").Refresh()
+                    Me.Host.Control("TGDefaultValues").Refresh()
                 End If
             End If
         End Sub
 
-        Protected Friend Overrides Sub OnMenuItemClickInternal(ByVal sender As MenuItem, ByVal Button As System.Windows.Forms.MouseButtons)
+        Protected Friend Overrides Sub OnMenuItemClickInternal(ByVal sender As Tools.MenuItem, ByVal Button As System.Windows.Forms.MouseButtons)
 
             Select Case sender.Key
                 Case "EditDefault"

@@ -35,7 +35,7 @@ Namespace Controls.Design
 
                 ' RequiresValue starts as Nothing, not False, so an unset flag stays apart from an
                 ' explicit choice.
-                .Add("RequiresValue", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.CanBeDefault).Value = Nothing
+                .Add("RequiresValue", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal).Value = Nothing
 
                 .Add("EditOnce", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
                 .Add("RightAlign", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)

@@ -31,7 +31,7 @@ Namespace Controls.Design
                     Dim p As Page
                     p = CType(FormHost.SelectedControl, Page)
                     If p.ControlCount > 0 Then
-                        Return p.Item(0).Container.BusinessItem.AssignedBusinessSolutionGUID
+                        Return p.Control(0).Container.BusinessItem.AssignedBusinessSolutionGUID
                     End If
                 ElseIf TypeOf FormHost.SelectedControl Is Control Then
                     Return CType(FormHost.SelectedControl, Control).Container.BusinessItem.AssignedBusinessSolutionGUID
@@ -50,7 +50,7 @@ Namespace Controls.Design
                     Dim p As Page
                     p = CType(FormHost.SelectedControl, Page)
                     If p.ControlCount > 0 Then
-                        Return p.Item(0).Container.BusinessItem.GUID
+                        Return p.Control(0).Container.BusinessItem.GUID
                     End If
                 ElseIf TypeOf FormHost.SelectedControl Is Control Then
                     Return CType(FormHost.SelectedControl, Control).Container.BusinessItem.GUID
@@ -204,14 +204,14 @@ Namespace Controls.Design
             Me.Menus.Item("Paste").Enabled = FormHost.ClipBoardAvailable
             Me.Host.ShowStatusBar = False
             Me.Host.ShowToolBar = True
-            Me.Host.Style = FormHost.styles.single
+            Me.Host.Style = FormHostStyle.SingleBox
             Dim C As Forms.ControlContainer
             Dim BI As BusinessItem
             BI = Nothing
             C = Me.Host.GetContainer(0)
             FH = New FormHost(C, BI)
             Me.Host.GetContainer(0).Add(FH)
-            FH.Style = FormHost.styles.multi
+            FH.Style = FormHostStyle.Chain
             FH.ToolBar.Visible = False
             FH.Position = New Point(FH.Container.LeftBorder, FH.Container.UpperBorder)
             FH.Size = New Size(FH.Container.Box.ClientSize.Width - FH.Container.LeftBorder - FH.Container.UpperBorder, _
@@ -358,16 +358,16 @@ Namespace Controls.Design
             P = c.Container.Page
             Dim K As Integer
             For I = 0 To P.ControlCount - 1
-                If P.Item(I) IsNot c Then
-                    If r.IntersectsWith(P.Item(I).Rect) Then
-                        y = P.Item(I).Position.Y + P.Item(I).Size.Height + 1
-                        N(K) = P.Item(I)
+                If P.Control(I) IsNot c Then
+                    If r.IntersectsWith(P.Control(I).Rect) Then
+                        y = P.Control(I).Position.Y + P.Control(I).Size.Height + 1
+                        N(K) = P.Control(I)
                         K = K + 1
                     Else
-                        If ((P.Item(I).Position.X >= c.Position.X AndAlso P.Item(I).Position.X <= c.Position.X + c.Size.Width) OrElse _
-                            (P.Item(I).Position.X + P.Item(I).Size.Width >= c.Position.X AndAlso P.Item(I).Position.X + P.Item(I).Size.Width <= c.Position.X + c.Size.Width)) OrElse _
-                            (P.Item(I).Position.X <= c.Position.X AndAlso P.Item(I).Position.X + P.Item(I).Size.Width >= c.Position.X + c.Size.Width) Then
-                            N(K) = P.Item(I)
+                        If ((P.Control(I).Position.X >= c.Position.X AndAlso P.Control(I).Position.X <= c.Position.X + c.Size.Width) OrElse _
+                            (P.Control(I).Position.X + P.Control(I).Size.Width >= c.Position.X AndAlso P.Control(I).Position.X + P.Control(I).Size.Width <= c.Position.X + c.Size.Width)) OrElse _
+                            (P.Control(I).Position.X <= c.Position.X AndAlso P.Control(I).Position.X + P.Control(I).Size.Width >= c.Position.X + c.Size.Width) Then
+                            N(K) = P.Control(I)
                             K = K + 1
                         End If
                     End If
@@ -526,7 +526,7 @@ Namespace Controls.Design
                 ' EditLayout toggles the meta editor: it opens one when none exists and otherwise
                 ' closes it.
                 If m_MetaEditItem Is Nothing Then
-                    m_MetaEditItem = MyBase.CreateItem(m_CurrentEditItem.BusinessObject.ID, Nothing, False)
+                    m_MetaEditItem = MyBase.CreateItem(m_CurrentEditItem.BusinessObject.ID, CType(Nothing, Database.DBScript), False)
                     m_MetaEditItem.Show()
                     m_MetaEditItem.Host.SetEditmode(True)
                 Else
@@ -736,26 +736,26 @@ Namespace Controls.Design
                         b = CInt(Int(c.m_MenuSelectedControl.Position.Y + c.m_MenuSelectedControl.Size.Height / 2))
                         Dim by As Integer = c.m_MenuSelectedControl.Position.Y + c.m_MenuSelectedControl.Size.Height
                         For i = 0 To p.ControlCount - 1
-                            If p.Item(i) IsNot c.m_MenuSelectedControl Then
+                            If p.Control(i) IsNot c.m_MenuSelectedControl Then
                                 Select Case sender.Key
                                     Case "ControlAlignLeft"
-                                        p.Item(i).Position = New Point(c.m_MenuSelectedControl.Position.X, p.Item(i).Position.Y)
+                                        p.Control(i).Position = New Point(c.m_MenuSelectedControl.Position.X, p.Control(i).Position.Y)
                                     Case "ControlAlignCenter"
-                                        p.Item(i).Position = New Point(CInt(Int(d - p.Item(i).Size.Width / 2)), p.Item(i).Position.Y)
+                                        p.Control(i).Position = New Point(CInt(Int(d - p.Control(i).Size.Width / 2)), p.Control(i).Position.Y)
                                     Case "ControlAlignRight"
-                                        p.Item(i).Position = New Point(r - p.Item(i).Size.Width, p.Item(i).Position.Y)
+                                        p.Control(i).Position = New Point(r - p.Control(i).Size.Width, p.Control(i).Position.Y)
                                     Case "ControlAlignTop"
-                                        p.Item(i).Position = New Point(p.Item(i).Position.X, c.m_MenuSelectedControl.Position.Y)
+                                        p.Control(i).Position = New Point(p.Control(i).Position.X, c.m_MenuSelectedControl.Position.Y)
                                     Case "ControlAlignMiddle"
-                                        p.Item(i).Position = New Point(p.Item(i).Position.X, CInt(Int(b - p.Item(i).Size.Height / 2)))
+                                        p.Control(i).Position = New Point(p.Control(i).Position.X, CInt(Int(b - p.Control(i).Size.Height / 2)))
                                     Case "ControlAlignBottom"
-                                        p.Item(i).Position = New Point(p.Item(i).Position.X, by - p.Item(i).Size.Height)
+                                        p.Control(i).Position = New Point(p.Control(i).Position.X, by - p.Control(i).Size.Height)
                                     Case "ControlSameSize"
-                                        p.Item(i).Size = c.m_MenuSelectedControl.Size
+                                        p.Control(i).Size = c.m_MenuSelectedControl.Size
                                     Case "ControlSameHeight"
-                                        p.Item(i).Size = New Size(p.Item(i).Size.Width, c.m_MenuSelectedControl.Size.Height)
+                                        p.Control(i).Size = New Size(p.Control(i).Size.Width, c.m_MenuSelectedControl.Size.Height)
                                     Case "ControlSameWidth"
-                                        p.Item(i).Size = New Size(c.m_MenuSelectedControl.Size.Width, p.Item(i).Size.Height)
+                                        p.Control(i).Size = New Size(c.m_MenuSelectedControl.Size.Width, p.Control(i).Size.Height)
                                 End Select
                             End If
                         Next
@@ -801,7 +801,7 @@ Namespace Controls.Design
             Else
                 Exit Sub
             End If
-            If f.Style = FormHost.styles.multi Then
+            If f.Style = FormHostStyle.Chain Then
                 Dim I As Integer
                 c = f.Containers.FirstContainer
                 While c IsNot Nothing
@@ -822,7 +822,7 @@ Namespace Controls.Design
             Dim I As Integer
             Dim ht As New Hashtable
             For I = 0 To p.ControlCount - 1
-                ht.Add(p.Item(I), p.Item(I))
+                ht.Add(p.Control(I), p.Control(I))
             Next
             Control.SetTabs(ht, c.Box.Size.Height)
         End Sub
@@ -851,7 +851,7 @@ Namespace Controls.Design
             Else
                 Exit Sub
             End If
-            If f.Style = FormHost.styles.multi Then
+            If f.Style = FormHostStyle.Chain Then
                 Dim I As Integer
                 Dim p As Page
                 c = f.Containers.FirstContainer
@@ -877,7 +877,7 @@ Namespace Controls.Design
                 For Each P In f.ControlContainers
                     Dim J As Integer
                     For J = 0 To P.ControlCount - 1
-                        P.Item(J).UpdateLayoutHint(calc)
+                        P.Control(J).UpdateLayoutHint(calc)
                     Next
                     P.UpdateGlueLines()
                     P.Refresh()
@@ -909,7 +909,7 @@ Namespace Controls.Design
             Else
                 Exit Sub
             End If
-            If f.Style = FormHost.styles.multi Then
+            If f.Style = FormHostStyle.Chain Then
                 Dim I As Integer
                 Dim p As Page
                 c = f.Containers.FirstContainer
@@ -934,7 +934,7 @@ Namespace Controls.Design
                 For Each P In f.ControlContainers
                     Dim J As Integer
                     For J = 0 To P.ControlCount - 1
-                        P.Item(J).SetLayoutHintInternal("")
+                        P.Control(J).SetLayoutHintInternal("")
                     Next
                     P.UpdateGlueLines()
                     P.Refresh()
@@ -984,7 +984,7 @@ Namespace Controls.Design
         ''' rebuilds.
         ''' </summary>
         Friend Sub NoType()
-            m_ContentHost.Style = FormHost.styles.none
+            m_ContentHost.Style = FormHostStyle.None
             m_CurrentGUID = ""
         End Sub
 

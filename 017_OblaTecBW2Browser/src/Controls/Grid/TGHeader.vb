@@ -29,7 +29,7 @@ Namespace Controls.Grid
       ''' one.
       ''' </summary>
       Private m_GUID As String = System.Guid.NewGuid.ToString
-      Private Property Guid As String Implements IInternalUpdatableGridColumnInfo.Guid
+      Private Property Guid As String Implements IInternalUpdatableGridColumnInfo.Guid, IUpdatableGridColumnInfo.Guid
         Get
           Return m_GUID
         End Get
@@ -148,7 +148,7 @@ Namespace Controls.Grid
         End Set
       End Property
 
-      Friend Property [ValueFormat](ByVal Origin As Boolean) As String
+      Friend Property [ValueFormat](Optional ByVal Origin As Boolean = False) As String Implements IUpdatableGridColumnInfo.ValueFormat
         Get
           ' Origin True returns the stored format as is. Otherwise a default by data type is used
           ' only when no format, translation or prefix is set. Example: an integer column with
@@ -157,11 +157,11 @@ Namespace Controls.Grid
             Return m_ValueFormat
           End If
           Select Case m_DataType
-            Case DataTypeEnum.integerType
+            Case DataTypeEnum.tInteger
               Return m_StandardFormatInteger
-            Case DataTypeEnum.decimalType
+            Case DataTypeEnum.tDecimal
               Return m_StandardFormatDecimal
-            Case DataTypeEnum.dateType
+            Case DataTypeEnum.tDate
               Return m_StandardFormatDate
             Case Else
               Return m_ValueFormat
@@ -204,7 +204,7 @@ Namespace Controls.Grid
           End If
         End Set
       End Property
-      Friend Property CaptionKey() As String
+      Friend Property CaptionKey() As String Implements IUpdatableGridColumnInfo.CaptionKey
         Get
           Return m_CaptionKey
         End Get
@@ -218,7 +218,7 @@ Namespace Controls.Grid
         End Set
       End Property
 
-      Friend Property FieldName() As String
+      Friend Property FieldName() As String Implements IUpdatableGridColumnInfo.FieldName
         Get
           Return If(m_FieldName, "")
         End Get
@@ -606,7 +606,7 @@ Namespace Controls.Grid
             If Count > 0 Then
               For i As Integer = 1 To Count
                 Dim Rule As New TGRules.TGRule(m_Headers.m_TG)
-                Rule(True) = Me
+                Rule.Header(True) = Me
                 Rule.ReadFromStream(Version, Reader)
                 ' The index read with the rule is put back after adding, so the rule keeps its
                 ' stored index.
@@ -658,7 +658,7 @@ Namespace Controls.Grid
             m_SortAsDatatype = CType(Reader.ReadByte, SortAsDataTypes)
             ' A value outside asBlank to asMixed falls back to asNormal.
             Select Case m_SortAsDatatype
-              Case SortAsDataTypes.asBlank To SortAsDataTypes.asMixed
+              Case SortAsDataTypes.asNormal To SortAsDataTypes.asDate
               Case Else
                 m_SortAsDatatype = SortAsDataTypes.asNormal
             End Select

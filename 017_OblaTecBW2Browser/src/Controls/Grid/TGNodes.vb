@@ -487,10 +487,9 @@ Friend Class TGNodes
 
 #Region "Item"
     ''' <summary>
-    ''' Default property: indexing with a string tests whether the key exists; it does not fetch a
-    ''' node.
+    ''' Tests whether the key exists; it does not fetch a node.
     ''' </summary>
-    Default Public ReadOnly Property KeyExists(ByVal Key As String) As Boolean
+    Public ReadOnly Property KeyExists(ByVal Key As String) As Boolean
         Get
             Return m_Keys.ContainsKey(Key)
         End Get
@@ -503,13 +502,13 @@ Friend Class TGNodes
     ''' <summary>
     ''' Node is a Structure, so this returns a copy, and field changes on it do not reach m_Nodes.
     ''' </summary>
-    Public ReadOnly Property Item(ByVal Index As Integer) As Node
+    Default Public ReadOnly Property Item(ByVal Index As Integer) As Node
         Get
             Return m_Nodes(Index)
         End Get
     End Property
 
-    Public ReadOnly Property Item(ByVal Key As String) As Node
+    Default Public ReadOnly Property Item(ByVal Key As String) As Node
         Get
             Return (Item(CInt(m_Keys(Key))))
         End Get
@@ -676,7 +675,7 @@ Friend Class TGNodes
         ' both. m_LevelDataTypes is not resized here and must hold an entry at Level - 1. Data
         ' types with no Case fall through and return 0, so the pair counts as equal.
         Select Case m_LevelDataTypes(m_Nodes(CInt(x)).Level - 1)
-            Case OblaTec.BW2Global.DataTypeEnum.OLEDate, OblaTec.BW2Global.DataTypeEnum.ListText, OblaTec.BW2Global.DataTypeEnum.Text
+            Case OblaTec.BW2Global.DataTypeEnum.tDate, OblaTec.BW2Global.DataTypeEnum.tString, OblaTec.BW2Global.DataTypeEnum.tString
                 Dim sx As String
                 Dim sy As String
                 Try
@@ -708,7 +707,7 @@ Friend Class TGNodes
                 Else
                     Return String.Compare(sx, sy, True)
                 End If
-            Case OblaTec.BW2Global.DataTypeEnum.Boolean
+            Case OblaTec.BW2Global.DataTypeEnum.tBoolean
                 Dim ix As Boolean
                 Dim iy As Boolean
                 Try
@@ -734,7 +733,7 @@ Friend Class TGNodes
                 Else
                     Return Comparer.Default.Compare(ix, iy)
                 End If
-            Case OblaTec.BW2Global.DataTypeEnum.LongInt
+            Case OblaTec.BW2Global.DataTypeEnum.tLong
                 Dim ix As Long
                 Dim iy As Long
                 Try
@@ -760,7 +759,7 @@ Friend Class TGNodes
                 Else
                     Return Comparer.Default.Compare(ix, iy)
                 End If
-            Case OblaTec.BW2Global.DataTypeEnum.Tiny
+            Case OblaTec.BW2Global.DataTypeEnum.tByte
                 Dim ix As Byte
                 Dim iy As Byte
                 Try
@@ -787,7 +786,7 @@ Friend Class TGNodes
                 Else
                     Return Comparer.Default.Compare(ix, iy)
                 End If
-            Case OblaTec.BW2Global.DataTypeEnum.SmallInt
+            Case OblaTec.BW2Global.DataTypeEnum.tShort
                 Dim ix As Short
                 Dim iy As Short
                 Try
@@ -813,7 +812,7 @@ Friend Class TGNodes
                 Else
                     Return Comparer.Default.Compare(ix, iy)
                 End If
-            Case OblaTec.BW2Global.DataTypeEnum.Int
+            Case OblaTec.BW2Global.DataTypeEnum.tInteger
                 Dim ix As Integer
                 Dim iy As Integer
                 Try
@@ -839,7 +838,7 @@ Friend Class TGNodes
                 Else
                     Return Comparer.Default.Compare(ix, iy)
                 End If
-            Case OblaTec.BW2Global.DataTypeEnum.Date
+            Case OblaTec.BW2Global.DataTypeEnum.tDate
                 Dim ix As Date
                 Dim iy As Date
                 Try
@@ -867,7 +866,7 @@ Friend Class TGNodes
                 Else
                     Return Date.Compare(ix, iy)
                 End If
-            Case OblaTec.BW2Global.DataTypeEnum.Decimal
+            Case OblaTec.BW2Global.DataTypeEnum.tDecimal
                 Dim ix As Decimal
                 Dim iy As Decimal
                 Try
@@ -893,7 +892,7 @@ Friend Class TGNodes
                 Else
                     Return Decimal.Compare(ix, iy)
                 End If
-            Case OblaTec.BW2Global.DataTypeEnum.Float
+            Case OblaTec.BW2Global.DataTypeEnum.tDouble
                 Dim ix As Double
                 Dim iy As Double
                 Try

@@ -4,7 +4,7 @@ Namespace Controls.Grid
 	''' <summary>
 	''' Collections of formatting rules
 	''' </summary>
-	Friend Class TGRules
+	Partial Friend Class TGRules
 		Implements IDisposable
 
 		Private m_Rules As ArrayList
@@ -163,15 +163,15 @@ Namespace Controls.Grid
 					' The column's data type picks the Compare overload. The VB conversion
 					' functions throw if the cell value cannot be converted.
 					Select Case innerTable.Columns.Column(ColumnIndex).DataType
-						Case BW2Global.DataTypeEnum.dtFloat, BW2Global.DataTypeEnum.dtMoney
+						Case BW2Global.DataTypeEnum.tDouble, BW2Global.DataTypeEnum.tDecimal
 							If r.Compare(CDbl(innerTable.GetValue(RowIndex, ColumnIndex))) Then Rule = r
-						Case BW2Global.DataTypeEnum.dtInt, BW2Global.DataTypeEnum.dtIdentity, BW2Global.DataTypeEnum.dtItem, BW2Global.DataTypeEnum.dtItemPrice
+						Case BW2Global.DataTypeEnum.tInteger, BW2Global.DataTypeEnum.tLong, BW2Global.DataTypeEnum.tDouble, BW2Global.DataTypeEnum.tDecimal
 							If r.Compare(CLng(innerTable.GetValue(RowIndex, ColumnIndex))) Then Rule = r
-						Case BW2Global.DataTypeEnum.dtBool
+						Case BW2Global.DataTypeEnum.tBoolean
 							If r.Compare(CBool(innerTable.GetValue(RowIndex, ColumnIndex))) Then Rule = r
-						Case BW2Global.DataTypeEnum.dtDate
+						Case BW2Global.DataTypeEnum.tDate
 							If r.Compare(CDate(innerTable.GetValue(RowIndex, ColumnIndex))) Then Rule = r
-						Case BW2Global.DataTypeEnum.dtString, BW2Global.DataTypeEnum.dtMemo
+						Case BW2Global.DataTypeEnum.tString, BW2Global.DataTypeEnum.tString
 							If r.Compare(CStr(innerTable.GetValue(RowIndex, ColumnIndex))) Then Rule = r
 					End Select
 				End If
@@ -202,7 +202,7 @@ Namespace Controls.Grid
 			Next
 		End Sub
 
-		Friend Class TGRule
+		Partial Friend Class TGRule
 			Implements IDisposable
 			Implements IComparable
 

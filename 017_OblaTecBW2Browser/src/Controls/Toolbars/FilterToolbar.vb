@@ -63,7 +63,7 @@ Namespace Controls.Toolbars
                     ' script. A key is therefore saved once per user, business object and key, and
                     ' an existing entry is overwritten.
                     tx.AddSelect("HasStandard", sql)
-                    tx.AddIf(DBCondition.Gt0, "HasStandard")
+                    tx.AddIf(DBCondition.NonEmpty, "HasStandard")
 
                     tx.AddSQL("UPDATE tbw2UserToolbarFilters" &
                                     " SET UserToolbarFilter_Value=" & CDBStr(value) &
@@ -231,8 +231,8 @@ Namespace Controls
             Dim ms As Skin.ControlState
 
             If Not Enabled Then
-                bs = Skin.ControlState.Disabled
-                ms = Skin.ControlState.Disabled
+                bs = OblaTec.BW2Browser.Skin.ControlState.Disabled
+                ms = OblaTec.BW2Browser.Skin.ControlState.Disabled
             Else
                 bs = 0
                 ms = 0
@@ -273,17 +273,17 @@ Namespace Controls
 
                 If FindMover(m_OverRect) Then
                     If m_Button = 3 Then
-                        ms = ms Or Skin.ControlState.Pressed
+                        ms = ms Or OblaTec.BW2Browser.Skin.ControlState.Pressed
                     Else
-                        ms = ms Or Skin.ControlState.Hover
+                        ms = ms Or OblaTec.BW2Browser.Skin.ControlState.Hover
                     End If
                 Else
                     ' Code 3 is the mover, so pressed arrow and page states are drawn on the
                     ' buttons, and plain hover otherwise.
                     If m_Button > 0 AndAlso m_Button <> 3 Then
-                        bs = bs Or Skin.ControlState.Pressed
+                        bs = bs Or OblaTec.BW2Browser.Skin.ControlState.Pressed
                     Else
-                        bs = bs Or Skin.ControlState.Hover
+                        bs = bs Or OblaTec.BW2Browser.Skin.ControlState.Hover
                     End If
                 End If
 

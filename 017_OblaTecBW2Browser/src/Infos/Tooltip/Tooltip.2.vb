@@ -346,7 +346,7 @@ Namespace Infos.Tooltip
             ' surrounding whitespace.
             While reader.Read()
                 If reader.Name = "SQLProperty" Then
-                    Dim att = GetAllAttributes(reader)
+                    Dim att = BaseAttributes.GetAllAttributes(reader)
                     If att.ContainsKey("Name") Then
                         Dim value = reader.ReadString()
                         ' A repeated Name throws ArgumentException, which aborts the read.

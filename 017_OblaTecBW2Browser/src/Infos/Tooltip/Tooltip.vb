@@ -743,7 +743,7 @@ Namespace Infos.Tooltip
       Dim tooltipPath As New GraphicsPath()
       tooltipPath.StartFigure()
 
-      If Anchor = TooltipComponent.AnchorStyle.BottomLeft Then
+      If Anchor = TooltipComponent.AnchorStyle.Bottom Then
         tooltipPath.AddPolygon(New Point() {
                         New Point(Me.m_Bounds.X, Me.m_Bounds.Bottom),
                         New Point(Me.m_Bounds.X, Me.m_Bounds.Y),
@@ -754,7 +754,7 @@ Namespace Infos.Tooltip
                         New Point(misplacedTooltipBounds.Left, misplacedTooltipBounds.Bottom),
                         New Point(misplacedTooltipBounds.Left, misplacedTooltipBounds.Top)
                         })
-      ElseIf Anchor = TooltipComponent.AnchorStyle.RightTop Then
+      ElseIf Anchor = TooltipComponent.AnchorStyle.Right Then
         Dim tooltipWidth As Integer = Me.m_Bounds.Right
 
         tooltipPath.AddLine(Me.m_Bounds.X, Me.m_Bounds.Top, Me.m_Bounds.Right, Me.m_Bounds.Top) ' top
@@ -773,10 +773,10 @@ Namespace Infos.Tooltip
         ' The curve runs from the middle of the tooltip's left edge back to the bottom-left corner
         ' of the hovered bounds, closing the corridor on that side.
         tooltipPath.AddBezier(
-                      misplacedTooltipBounds.X, misplacedTooltipBounds.Bottom - (misplacedTooltipBounds.Height / 2), ' start point
-                      misplacedTooltipBounds.X, m_Bounds.Bottom + ((misplacedTooltipBounds.Bottom - Me.m_Bounds.Bottom) / 3), ' start control point
-                      misplacedTooltipBounds.X - ((misplacedTooltipBounds.X - m_Bounds.X) / 3), m_Bounds.Bottom, ' end control point
-                      m_Bounds.X, m_Bounds.Bottom) ' end point
+                      CSng(misplacedTooltipBounds.X), CSng(misplacedTooltipBounds.Bottom - (misplacedTooltipBounds.Height / 2)), ' start point
+                      CSng(misplacedTooltipBounds.X), CSng(m_Bounds.Bottom + ((misplacedTooltipBounds.Bottom - Me.m_Bounds.Bottom) / 3)), ' start control point
+                      CSng(misplacedTooltipBounds.X - ((misplacedTooltipBounds.X - m_Bounds.X) / 3)), CSng(m_Bounds.Bottom), ' end control point
+                      CSng(m_Bounds.X), CSng(m_Bounds.Bottom)) ' end point
       End If
 
       tooltipPath.CloseFigure()
@@ -794,7 +794,7 @@ Namespace Infos.Tooltip
       Dim mouse As Point = Cursor.Position
       position = MyBase.GetLocation(position)
 
-      If Anchor = TooltipComponent.AnchorStyle.RightTop Then
+      If Anchor = TooltipComponent.AnchorStyle.Right Then
         If mouse.X < position.X Then
           Dim tt As Rectangle = m_CurrentControl.RectangleToScreen(Me.m_Bounds)
           If position.X > tt.Right Then position.X = tt.Right

@@ -1,19 +1,22 @@
 Imports OblaTec.BW2Browser
-Imports OblaTec.SolmeTia.Tools
-Imports OblaTec.SolmeTia.Database
+Imports OblaTec.BW2Browser.Tools
+Imports OblaTec.BW2Browser.Database
 Imports System.IO
-Imports OblaTec.SolmeTia.Infos
-Imports OblaTec.SolmeTia.BusinessObjects
+Imports OblaTec.BW2Browser.Infos
+Imports OblaTec.BW2Browser.BusinessObjects
 Imports Nortavex.Shared
 Imports System.Data.Common
-Imports OblaTec.SolmeTia.Services.Notification
+Imports OblaTec.BW2Browser.Services.Notification
 
-Imports OblaTec.SolleLia
-Imports OblaTec.SolmeTia.Infos.BusinessObjectInfo
-Namespace Global.OblaTec.SolmeTia
+Imports OblaTec.BW2Global
+Imports OblaTec.BW2Browser.Infos.BusinessObjectInfo
+Namespace Global.OblaTec.BW2Browser
 Partial Public Class Portal
 #Region " Private/Internal members"
   'database cache
+  ' These fields are declared in Portal.vb, with their initial values; this repeat of them is
+  ' left out of the build.
+#If PORTAL_MEMBERS_REPEATED Then
   Friend m_Cache As Cache
   Friend m_TranslationCache As TranslationCache
   Friend m_ImageCache As ImageCache
@@ -21,6 +24,7 @@ Partial Public Class Portal
   Private m_UpdateLockState As Boolean
   Friend m_htRegCache As Hashtable
   Private Shared ReadOnly tsCacheUpdate As TraceSource
+#End If
 
 #End Region
 
@@ -43,16 +47,16 @@ Partial Public Class Portal
     Dim rs() As ResultSet
     If downloadOptimization Then
       Dim tasks = New List(Of Task(Of ResultSet))
-      Dim t0 = New Task(Of ResultSet)(Function() ReadScripts(maxCacheVersion), TaskCreationOptions.LongRunning)
+      Dim t0 = New Task(Of ResultSet)(Function() DownloadTranslations(maxCacheVersion, downloadOptimization), TaskCreationOptions.LongRunning)
       tasks.Add(t0)
       t0.Start()
 
       Dim Partitions As Integer = 3
-      For partition = 1 To Partitions
+      For partition As Integer = 1 To Partitions
         ' Copy the loop variable so each task's lambda captures its own partition number (1, 2 or
         ' 3) rather than the shared loop variable.
         Dim part = partition
-        Dim t1 = New Task(Of ResultSet)(Function() LoadTranslations(part, Partitions), TaskCreationOptions.LongRunning)
+        Dim t1 = New Task(Of ResultSet)(Function() DownloadBusinessObjectDefinitions(maxCacheVersion, downloadOptimization, part, Partitions), TaskCreationOptions.LongRunning)
         tasks.Add(t1)
         t1.Start()
       Next
@@ -108,7 +112,7 @@ Partial Public Class Portal
             rs(0) = db.Execute
           End Using
           Exit Do
-        Catch Ex As SolleLia.EvriNia
+        Catch Ex As BW2Exception
           HandleIOProblem()
         End Try
       Loop
@@ -117,7 +121,7 @@ Partial Public Class Portal
 
     tsCacheUpdate.TraceEvent(TraceEventType.Verbose, 0, "Business object definitions downloaded in {0} ms", sw.ElapsedMilliseconds)
     If prog IsNot Nothing Then prog.ProgressBarText = "Updating Business Objects..."
-    Dim t As SolmeTia.Tools.Table
+    Dim t As Tools.Table
     If maxCacheVersion <> -1 Then
       'get deleted items
       t = rs(0).GetTable("BODels")
@@ -529,6 +533,9 @@ Partial Public Class Portal
     Return ""
   End Function
 
+  ' RegistryEntry is declared in Portal.18.vb (readable and writable); this read-only repeat is
+  ' left out of the build.
+#If PORTAL_MEMBERS_REPEATED Then
   Public ReadOnly Property RegistryEntry(ByVal EntryGuid As String) As String
     Get
       Try
@@ -539,6 +546,7 @@ Partial Public Class Portal
       End Try
     End Get
   End Property
+#End If
 
 
 #End Region

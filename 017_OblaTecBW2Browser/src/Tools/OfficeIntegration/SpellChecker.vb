@@ -8,6 +8,7 @@ Namespace Tools.OfficeIntegration
         ''' </summary>
         Public Shared Function SpellCheckBlocking(ByVal Text As String, ByVal LanguageCode As Integer) As String
             If Text.Length > 0 Then
+                OfficeStandIn.EnsureLoaded()
                 Dim WordApp As Object = CreateObject("Word.Application")
                 Try
                     WordApp.Visible = False

@@ -15,7 +15,7 @@ Imports OblaTec.BW2Browser.Messages
 Imports System.Diagnostics
 Imports OblaTec.BW2Browser.Communication
 
-Namespace BW2Browser.Communication
+Namespace Global.OblaTec.BW2Browser.Communication
 Public Class HttpClientConnection
     Implements OblaTec.BW2Browser.Transport.Connection, OblaTec.BW2Browser.Transport.IConnectionCompressable
 
@@ -97,7 +97,7 @@ Public Class HttpClientConnection
             Return Me.m_UseHTMLWrapper
         End Get
     End Property
-    ReadOnly Property MustEncrypt() As Boolean Implements OblaTec.BW2Browser.Transport.IConnectionCompressable.MustEncrypt
+    ReadOnly Property MustEncrypt() As Boolean Implements OblaTec.BW2Browser.Transport.Connection.MustEncrypt
         Get
             Return False
         End Get
@@ -279,7 +279,7 @@ Public Class HttpClientConnection
         Return SendRequestAsync(b, Nothing).GetAwaiter.GetResult
     End Function
 
-    Async Function SendRequestAsync(ByVal b() As Byte, ByVal cancelToken As System.Threading.CancellationToken) As Task(Of Byte())
+    Async Function SendRequestAsync(ByVal b() As Byte, ByVal cancelToken As System.Threading.CancellationToken) As Task(Of Byte()) Implements OblaTec.BW2Browser.Transport.Connection.SendRequestAsync
         Dim request_retry As Integer = 0
 
 retry_connection:
@@ -294,7 +294,7 @@ retry_connection:
         Using request = New HttpRequestMessage(Net.Http.HttpMethod.Post, requestUri)
             Dim httpResponseMessage As HttpResponseMessage
             request.Content = New StreamContent(
-                New ReportingStream(New MemoryStream(b),
+                New HttpRequestMessageStream(b,
                                     Sub(offset, length, count)
                                         m_bytesSent += count
                                         m_trafficupdater.BytesSending(count)

@@ -5,7 +5,7 @@ Imports System.Web.Services
 Imports System.Web.Services.Protocols
 Imports System.Xml.Serialization
 
-Namespace SolmeTia.BW2WebAppService
+Namespace Global.OblaTec.BW2Browser.BW2WebAppService
     
     ''' <summary>
     ''' Client proxy for the service's SOAP endpoint. Every operation has a blocking form and an

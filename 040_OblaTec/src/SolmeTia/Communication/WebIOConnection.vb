@@ -1,8 +1,8 @@
 Imports System.Net
 Imports System.Runtime.Remoting
 Imports System.Runtime.Remoting.Proxies
-Imports OblaTec.SolmeTia.Transport
-Imports OblaTec.SolmeTia.Messages
+Imports OblaTec.BW2Browser.Transport
+Imports OblaTec.BW2Browser.Messages
 Imports System.Web
 Imports System.Net.Security
 Imports System.Security.Cryptography.X509Certificates
@@ -11,9 +11,9 @@ Imports System.Threading.Tasks
 Imports System.IO.Compression
 Imports System.IO
 
-Namespace SolmeTia.Communication
+Namespace Global.OblaTec.BW2Browser.Communication
 Partial Public Class WebIOConnection
-    Implements Connection, IConnectionCompressable
+    Implements Transport.Connection, IConnectionCompressable
 
     Protected m_webreq As HttpWebRequest
     Private m_webresp As HttpWebResponse
@@ -99,7 +99,7 @@ Partial Public Class WebIOConnection
     Private Const EncodeHTML_Begin As String = "<html><body><p>"
     Private Const EncodeHTML_End As String = "</p></body></html>"
 
-    Public ReadOnly Property MustEncrypt As Boolean Implements IConnectionCompressable.MustEncrypt
+    Public ReadOnly Property MustEncrypt As Boolean Implements Transport.Connection.MustEncrypt
         Get
             Return False
         End Get
@@ -113,7 +113,7 @@ Partial Public Class WebIOConnection
     Private m_URLs() As String = New String() {}
     Private m_failovered As Boolean = False
 
-    Public Sub Init(ByVal portal As Portal)
+    Public Sub Init(ByVal portal As Portal) Implements Transport.Connection.Init
         m_connection_url = portal.TunnelURL
         m_trafficupdater = portal.Application.TrafficUpdater
         m_Application = portal.Application
@@ -191,11 +191,11 @@ Partial Public Class WebIOConnection
     End Function
 
 
-    Public Sub Dispose()
+    Public Sub Dispose() Implements IDisposable.Dispose
         Close()
     End Sub
 
-    Public Sub Close()
+    Public Sub Close() Implements Transport.Connection.Close
         ' A Closed handler that throws must not stop the response and counter cleanup below.
         Try
 
@@ -213,13 +213,13 @@ Partial Public Class WebIOConnection
         Threading.Interlocked.Decrement(ms_CurrentConnections)
     End Sub
 
-    Public Property Timeout() As Integer = 30000
+    Public Property Timeout() As Integer = 30000 Implements Transport.Connection.Timeout
 
-    Public Event ReceiveProgress(ByVal bytes_received As Long) Implements SolmeTia.Transport.Connection.ReceiveProgress
-    Public Event SendProgress(ByVal bytes_sent As Long) Implements SolmeTia.Transport.Connection.SendProgress
-    Public Event Closed() Implements SolmeTia.Transport.Connection.Closed
+    Public Event ReceiveProgress(ByVal received As Integer, ByVal total As Integer) Implements BW2Browser.Transport.Connection.ReceiveProgress
+    Public Event SendProgress(ByVal sent As Integer, ByVal total As Integer) Implements BW2Browser.Transport.Connection.SendProgress
+    Public Event Closed() Implements BW2Browser.Transport.Connection.Closed
 
-    Public Overloads Async Function SendRequestAsync(ByVal b() As Byte, cancelToken As CancellationToken) As Task(Of Byte()) Implements Connection.SendRequestAsync
+    Public Overloads Async Function SendRequestAsync(ByVal b() As Byte, cancelToken As CancellationToken) As Task(Of Byte()) Implements Transport.Connection.SendRequestAsync
         Return Await Task.Run(Function() Me.SendRequest(b))
     End Function
 

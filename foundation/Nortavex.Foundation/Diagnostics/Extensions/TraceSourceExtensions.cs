@@ -20,6 +20,15 @@ namespace Nortavex.Diagnostics.Extensions
             Write(traceSource, TraceEventType.Error, 0, exception, message, args);
         }
 
+        /// <summary>
+        /// <see cref="Error(TraceSource, Exception, string, object[])"/> with the exception type named.
+        /// </summary>
+        public static void Error<TException>(this TraceSource traceSource, TException exception, string message, params object[] args)
+            where TException : Exception
+        {
+            Write(traceSource, TraceEventType.Error, 0, exception, message, args);
+        }
+
         public static void Error1(this TraceSource traceSource, string message, params object[] args)
         {
             Write(traceSource, TraceEventType.Error, 1, null, message, args);

@@ -120,8 +120,8 @@ Namespace Controls.Grid.Filters
                 ControlSettings.SetValue(GUID & m_Header.FieldName & "FilterDataShowEmptyValues", False)
 
                 Dim Table As New Table()
-                Table.Columns.Add("ID", BW2Global.DataTypeEnum.PrimaryKey)
-                Table.Columns.Add("IsSet", BW2Global.DataTypeEnum.BooleanValue)
+                Table.Columns.Add("ID", BW2Global.DataTypeEnum.tLong)
+                Table.Columns.Add("IsSet", BW2Global.DataTypeEnum.tBoolean)
 
                 If m_Data.Count > 0 Then
                     Table.Rows.Add(m_Data.Count)
@@ -187,7 +187,7 @@ Namespace Controls.Grid.Filters
             Dim aColumns() As String = TG.GetCubeFilterRows(aSelect)
             ' Requires at least one measure header.
             Dim OtherAggField As String = m_Header.m_TG.m_MeasuresHeaders(0).FieldName
-            Dim CubeWhere As String = TG.GetCubeWhere
+            Dim CubeWhere As String = TG.GetCubeWhere(True)
             Dim Aggregation As String = TG.GetCubeAggregation()
 
             ' For row headers, the cube filter rows are appended after the field. For example,

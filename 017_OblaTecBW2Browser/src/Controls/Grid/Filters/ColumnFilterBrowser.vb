@@ -99,21 +99,21 @@ Namespace Controls.Grid.Filters
                 ' checked for Nothing here.
                 For i As Integer = 0 To m_Table.RowCount - 1
                     If m_Table.Rows.Selected(i) Then
-                        arr.Add(CLng(m_Table.GetValue(i, m_Table.Columns(0).Index)))
+                        arr.Add(CLng(m_Table.GetValue(i, m_Table.Columns.Column(0).Index)))
                     End If
                 Next
 
                 ReDim IDs(arr.Count - 1)
                 arr.CopyTo(IDs)
 
-                TG.SetIDColumn(m_Table.Columns(0).Name)
+                TG.SetIDColumn(m_Table.Columns.Column(0).Name)
                 TG.InnerTable = m_Table
 
                 TG.Columns.Clear()
                 ' Column 0 is the ID column and is not displayed. Only columns 1 and later become
                 ' visible grid columns.
                 For i As Integer = 1 To m_Table.Columns.Count - 1
-                    TG.Columns.Add(m_Table.Columns(i).Name, "", "Medium")
+                    TG.Columns.Add(m_Table.Columns.Column(i).Name, "", "Medium")
                 Next
 
                 TG.RefreshDataLocal()

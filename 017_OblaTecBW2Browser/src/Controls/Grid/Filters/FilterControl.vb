@@ -355,19 +355,19 @@ Friend Class FilterControl
 
         If Not m_Header Is Nothing Then
           Select Case m_Header.m_DataType
-            Case BW2Global.DataTypeEnum.dtBoolean
+            Case BW2Global.DataTypeEnum.tBoolean
               Datatype = BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean
               ContentType = PropertyInfo.ContentType.ctTriState
-            Case BW2Global.DataTypeEnum.dtDate
+            Case BW2Global.DataTypeEnum.tDate
               Datatype = BusinessProperty.BusinessPropertyDataTypeEnum.tDate
-            Case BW2Global.DataTypeEnum.dtGuid
+            Case BW2Global.DataTypeEnum.tUniqueID
               Datatype = BusinessProperty.BusinessPropertyDataTypeEnum.tGUID
           End Select
         End If
 
         m_Prop = New BusinessProperty("Filter", Datatype, m_BItem, Nothing, ContentType)
 
-        If Not m_Header Is Nothing AndAlso m_Header.m_DataType = BW2Global.DataTypeEnum.dtBoolean Then
+        If Not m_Header Is Nothing AndAlso m_Header.m_DataType = BW2Global.DataTypeEnum.tBoolean Then
           m_Prop.Value = Nothing
         End If
       End If

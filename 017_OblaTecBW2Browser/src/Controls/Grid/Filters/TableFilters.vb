@@ -102,8 +102,8 @@ Friend Class TableFilters
     ' match no column, such as "all columns", stay as typed.
     If tb IsNot Nothing Then
       For i As Integer = 0 To tb.Columns.Count - 1
-        If String.Equals(tb.Columns(i).Name, FieldName, StringComparison.InvariantCultureIgnoreCase) Then
-          FieldName = tb.Columns(i).Name
+        If String.Equals(tb.Columns.Column(i).Name, FieldName, StringComparison.InvariantCultureIgnoreCase) Then
+          FieldName = tb.Columns.Column(i).Name
           Exit For
         End If
       Next
@@ -235,7 +235,7 @@ Friend Class TableFilters
         End If
 
         If tb.Columns(.Field) Then
-          tb.Filters.Add(tb.Columns(.Field).Index, .Operator, vl, .Complement, False)
+          tb.Filters.Add(tb.Columns.Column(.Field).Index, .Operator, vl, .Complement, False)
         ElseIf String.Equals(.Field, "all columns", StringComparison.InvariantCultureIgnoreCase) Then
           ' Column index -1 applies the filter to all columns.
           tb.Filters.Add(-1, .Operator, vl, .Complement, False)

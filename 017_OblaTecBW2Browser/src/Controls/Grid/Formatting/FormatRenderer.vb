@@ -273,7 +273,7 @@ Namespace Controls.Grid.Formatting
 				Draw.DrawString(NewClip, Text)
 				
 				'Temporäres Brush löschen
-				If CellFormat.m_FontFill.Type <> FillFormat.FillType.Fix Then
+				If CellFormat.m_FontFill.Type <> FillFormat.FillType.Solid Then
 					' Only non-Fix brushes are disposed here; a Fix fill's brush is left to its
 					' FillFormat.
 					FontBrush.Dispose()
@@ -409,7 +409,7 @@ Namespace Controls.Grid.Formatting
 							BgBrush = .BackgroundFill.GetBrush(FillRect)
 							Draw.GetGraphics.FillRectangle(BgBrush, FillRect)
 							
-							If .BackgroundFill.Type <> FillFormat.FillType.Fix Then
+							If .BackgroundFill.Type <> FillFormat.FillType.Solid Then
 								BgBrush.Dispose()
 								BgBrush = Nothing
 							End If
@@ -421,7 +421,7 @@ Namespace Controls.Grid.Formatting
 								Dim LowerFillRect As Rectangle = New Rectangle(LowerRect.X, LowerRect.Y - 1, LowerRect.Width - 1, LowerRect.Height)
 								BgBrush = .BackgroundFill.GetBrush(LowerFillRect)
 								Draw.GetGraphics.FillRectangle(BgBrush, LowerFillRect)
-								If .BackgroundFill.Type <> FillFormat.FillType.Fix Then
+								If .BackgroundFill.Type <> FillFormat.FillType.Solid Then
 									BgBrush.Dispose()
 									BgBrush = Nothing
 								End If

@@ -1,6 +1,6 @@
 Imports OblaTec.BW2Browser.Skin
-Imports OblaTec.BW2Browser.Controls.TreeGrid.TGNodes
-Imports OblaTec.BW2Browser.Controls.TreeGrid.TGRules
+Imports OblaTec.BW2Browser.Controls.Grid.TGNodes
+Imports OblaTec.BW2Browser.Controls.Grid.TGRules
 Namespace Controls.Grid.Formatting
 
 
@@ -383,7 +383,7 @@ Friend Class ContentFormat
   Public Overridable Sub DrawBackground(draw As Forms.Drawing, rect As Rectangle)
     ' A 3D header is drawn by the skin and ignores BackgroundFill.
     If Border.Draw3D Then
-      m_TG.Skin.ControlSkin.DrawHeaderBackground(draw, rect, ControlState.Normal, ColumnSort.None, HeaderSubType.Grid, "")
+      m_TG.Skin.ControlSkin.DrawHeaderBackground(draw, rect, ControlState.Normal, 0, HeaderSubType.Grid, "")
     Else
       Dim b As Brush = BackgroundFill.GetBrush(rect)
       draw.GetGraphics().FillRectangle(b, rect)

@@ -1,13 +1,13 @@
 Imports OblaTec.BW2Browser
-Imports OblaTec.SolmeTia.Infos
-Imports OblaTec.SolmeTia.Database
-Imports OblaTec.SolmeTia.Forms
-Imports OblaTec.SolmeTia.BusinessObjects
-Imports OblaTec.SolmeTia.Tools
-Imports OblaTec.SolmeTia.Enums
+Imports OblaTec.BW2Browser.Infos
+Imports OblaTec.BW2Browser.Database
+Imports OblaTec.BW2Browser.Forms
+Imports OblaTec.BW2Browser.BusinessObjects
+Imports OblaTec.BW2Browser.Tools
+Imports OblaTec.BW2Browser.Enums
 
 
-Namespace Global.OblaTec.SolmeTia.Controls
+Namespace Global.OblaTec.BW2Browser.Controls
 
     Partial Public Class ImageControl
 

@@ -1,14 +1,14 @@
 Imports OblaTec.BW2Browser
-Imports OblaTec.SolmeTia.Infos
-Imports OblaTec.SolmeTia.Forms
-Imports OblaTec.SolmeTia.BusinessObjects
-Imports OblaTec.SolmeTia.Tools
-Imports OblaTec.SolmeTia.Enums
-Imports OblaTec.SolmeTia.Skin
+Imports OblaTec.BW2Browser.Infos
+Imports OblaTec.BW2Browser.Forms
+Imports OblaTec.BW2Browser.BusinessObjects
+Imports OblaTec.BW2Browser.Tools
+Imports OblaTec.BW2Browser.Enums
+Imports OblaTec.BW2Browser.Skin
 Imports Nortavex.Utils
 Imports System.ComponentModel
 
-Namespace Global.OblaTec.SolmeTia.Controls
+Namespace Global.OblaTec.BW2Browser.Controls
 
     <DesignerCategory("DataControls")>
     Public Partial Class ImageControl
@@ -1677,19 +1677,19 @@ Namespace Global.OblaTec.SolmeTia.Controls
 
             Public Property Table As Tools.Table
                 Get
-                    Return Me.Item("Table")
+                    Return Me.Argument("Table")
                 End Get
                 Set(ByVal value As Tools.Table)
-                    Me.Item("Table") = value
+                    Me.Argument("Table") = value
                 End Set
             End Property
 
             Public Property SQLStatement() As String
                 Get
-                    Return Me.Item("SQLStatement")
+                    Return Me.Argument("SQLStatement")
                 End Get
                 Set(ByVal value As String)
-                    Me.Item("SQLStatement") = value
+                    Me.Argument("SQLStatement") = value
                 End Set
             End Property
 
@@ -1727,42 +1727,42 @@ Namespace Global.OblaTec.SolmeTia.Controls
             Dim ti As New TableInfo
 
             'id
-            If tb.Columns.KeyExists(m_IDColumn) Then
+            If tb.Columns.Exists(m_IDColumn) Then
                 ti.ID = CLng(tb.GetValue(i, m_IDColumn))
             End If
 
             'boid
-            If tb.Columns.KeyExists(m_BOIDColumn) Then
+            If tb.Columns.Exists(m_BOIDColumn) Then
                 ti.BOID = CLng(tb.GetValue(i, m_BOIDColumn))
             End If
 
             'Name
-            If tb.Columns.KeyExists(m_DocumentName) Then
+            If tb.Columns.Exists(m_DocumentName) Then
                 ti.Name = CStr(tb.GetValue(i, m_DocumentName))
             End If
 
             'Type
-            If tb.Columns.KeyExists(m_DocumentType) Then
+            If tb.Columns.Exists(m_DocumentType) Then
                 ti.Type = CStr(tb.GetValue(i, m_DocumentType))
             End If
 
             'Size
-            If tb.Columns.KeyExists("Document_Size") Then
+            If tb.Columns.Exists("Document_Size") Then
                 ti.Size = CInt(tb.GetValue(i, "Document_Size"))
             End If
 
             'Width
-            If tb.Columns.KeyExists("Document_Width") Then
+            If tb.Columns.Exists("Document_Width") Then
                 ti.Width = CInt(tb.GetValue(i, "Document_Width"))
             End If
 
             'Height
-            If tb.Columns.KeyExists("Document_Height") Then
+            If tb.Columns.Exists("Document_Height") Then
                 ti.Height = CInt(tb.GetValue(i, "Document_Height"))
             End If
 
             'Thumbnail hash
-            If tb.Columns.KeyExists("Document_ThumbnailHash") Then
+            If tb.Columns.Exists("Document_ThumbnailHash") Then
                 ti.Hash = CStr(tb.GetValue(i, "Document_ThumbnailHash"))
             Else
                 ' The hash is never Nothing, so the comparison in OnRefreshData works when the
@@ -1771,32 +1771,32 @@ Namespace Global.OblaTec.SolmeTia.Controls
             End If
 
             'Version
-            If tb.Columns.KeyExists("Document_Version") Then
+            If tb.Columns.Exists("Document_Version") Then
                 ti.Version = CStr(tb.GetValue(i, "Document_Version"))
             End If
 
             'Owner ID
-            If tb.Columns.KeyExists("Document_Personnel_ID") Then
+            If tb.Columns.Exists("Document_Personnel_ID") Then
                 ti.OwnerID = CLng(tb.GetValue(i, "Document_Personnel_ID"))
             End If
 
             'Modification date
-            If tb.Columns.KeyExists("Document_Modification_Date") Then
+            If tb.Columns.Exists("Document_Modification_Date") Then
                 ti.ModificationDate = CDate(tb.GetValue(i, "Document_Modification_Date"))
             End If
 
             'Modification user ID
-            If tb.Columns.KeyExists("Document_Modification_User_ID") Then
+            If tb.Columns.Exists("Document_Modification_User_ID") Then
                 ti.ModificationUserID = CLng(tb.GetValue(i, "Document_Modification_User_ID"))
             End If
 
             'Lock user ID
-            If tb.Columns.KeyExists("Document_Lock_User_ID") Then
+            If tb.Columns.Exists("Document_Lock_User_ID") Then
                 ti.LockUserID = CLng(tb.GetValue(i, "Document_Lock_User_ID"))
             End If
 
             'Lock date
-            If tb.Columns.KeyExists("Document_Lock_Date") Then
+            If tb.Columns.Exists("Document_Lock_Date") Then
                 ti.LockDate = CDate(tb.GetValue(i, "Document_Lock_Date"))
             End If
 

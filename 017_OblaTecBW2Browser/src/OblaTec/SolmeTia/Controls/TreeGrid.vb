@@ -2,12 +2,12 @@ Imports OblaTec.BW2Browser
 Imports System.Linq
 Imports TooltipComponent.Tooltip.WinToolTip
 Imports TooltipComponent.Tooltip.WinToolTip.TooltipObjects
-Imports OblaTec.SolmeTia.Forms
-Imports OblaTec.SolmeTia.Controls.Grid
-Imports OblaTec.SolmeTia.BusinessObjects
-Imports OblaTec.SolmeTia.Infos
-Imports OblaTec.SolmeTia.Tools
-Imports OblaTec.SolmeTia.Services
+Imports OblaTec.BW2Browser.Forms
+Imports OblaTec.BW2Browser.Controls.Grid
+Imports OblaTec.BW2Browser.BusinessObjects
+Imports OblaTec.BW2Browser.Infos
+Imports OblaTec.BW2Browser.Tools
+Imports OblaTec.BW2Browser.Services
 
 Imports System.ComponentModel
 Imports System.ComponentModel.Design
@@ -17,12 +17,15 @@ Imports System.Threading.Thread
 Imports Nortavex.ObjectModel
 Imports System.Drawing
 Imports System.Runtime.InteropServices
-Imports OblaTec.SolmeTia.BusinessObjects.SharedActions
+Imports OblaTec.BW2Browser.BusinessObjects.SharedActions
 
-Namespace Global.OblaTec.SolmeTia.Controls
-Partial Public Class TreeGrid : Inherits Forms.Control : Implements Forms.IScrollable, Tools.IFilterable, Infos.IUpdatableGridInfo
+Namespace Global.OblaTec.BW2Browser.Controls
+Partial Public Class TreeGrid : Inherits Forms.Control : Implements Forms.IScrollable, Controls.IFilterable, Infos.IUpdatableGridInfo
 
 
+' These fields and the event are declared in the TreeGrid pieces under Controls/; this repeat
+' of them is left out of the build.
+#If TREEGRID_FIELDS_REPEATED Then
     Public Event OnNewItem As OnNewItemEventHandler
     Friend m_SelectedNewItemGUID As String
 
@@ -43,11 +46,16 @@ Partial Public Class TreeGrid : Inherits Forms.Control : Implements Forms.IScrol
     Private m_CurrentNodeIndex As Integer
     Private m_RowNodes As TGNodes
 #End Region
+#End If
 
 #Region "Item Focused"
+#If TREEGRID_FIELDS_REPEATED Then
     Private m_FilterLocal_Changed As Boolean
     Private m_FilterLocal As String
+#End If
+#If TREEGRID_FIELDS_REPEATED Then
     Private m_LastCanReceiveFocus As Boolean
+#End If
 
     Protected Friend Overrides Sub OnMenuItemClickInternal(sender As Tools.MenuItem, Button As MouseButtons)
         Dim DefaultValue As DefaultValueBrowseInfo
@@ -283,7 +291,9 @@ Partial Public Class TreeGrid : Inherits Forms.Control : Implements Forms.IScrol
             Return True
         End Try
     End Function
+#If TREEGRID_FIELDS_REPEATED Then
     Private m_CubeBI As Cube, m_UseInvisibleWhere As Boolean
+#End If
     Private Function QueryMenuItemControlEvent(Key As String, Optional EnableIfNotHandled As Boolean = False, Optional CheckIndent As Boolean = False, Optional CheckOutdent As Boolean = False) As Boolean
         Dim Source_ParentID As Long = 0, Source_ID As Long = 0, Source_BOID As Long = 0,
             SourceNext_ID As Long = 0, SourceNext_BOID As Long = 0,

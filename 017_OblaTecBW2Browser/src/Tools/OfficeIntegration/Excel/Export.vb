@@ -117,19 +117,19 @@ Namespace Tools.OfficeIntegration.Excel
 			Try
 				Dim HeaderString(m_Table.Columns.Count - 1) As String
 				For i As Integer = 0 To m_Table.Columns.Count - 1
-					Dim Column As Column = m_Table.Columns(i)
+					Dim Column As Column = m_Table.Columns.Column(i)
 					' Only text columns get smart colored text. Every other type is imported as
 					' plain text so Excel does not reinterpret the values.
 					Select Case Column.DataType
-						Case DataTypeEnum.Integer
+						Case DataTypeEnum.tInteger
 							ColumnsType(i) = ColumnTypeEnum.Values.Text
-						Case DataTypeEnum.DateTime
+						Case DataTypeEnum.tDate
 							ColumnsType(i) = ColumnTypeEnum.Values.Text
-						Case DataTypeEnum.Currency, DataTypeEnum.Float
+						Case DataTypeEnum.tDecimal, DataTypeEnum.tDouble
 							ColumnsType(i) = ColumnTypeEnum.Values.Text
-						Case DataTypeEnum.Boolean, DataTypeEnum.Integer64, DataTypeEnum.StaticList
+						Case DataTypeEnum.tBoolean, DataTypeEnum.tLong, DataTypeEnum.tInteger
 							ColumnsType(i) = ColumnTypeEnum.Values.Text
-						Case DataTypeEnum.Text, DataTypeEnum.LongText
+						Case DataTypeEnum.tString, DataTypeEnum.tString
 							ColumnsType(i) = ColumnTypeEnum.Values.SmartTextColored
 						Case Else
 							ColumnsType(i) = ColumnTypeEnum.Values.Text
@@ -142,21 +142,21 @@ Namespace Tools.OfficeIntegration.Excel
 					Dim RowString(m_Table.Columns.Count - 1) As String
 
 					For i As Integer = 0 To m_Table.Columns.Count - 1
-						Dim Column As Column = m_Table.Columns(i)
+						Dim Column As Column = m_Table.Columns.Column(i)
 						Dim ColumnValue As String = ""
 						Dim Value As Object = m_Table.GetValue(j, i)
 						' Types not listed here write an empty field. Dates use a fixed format so
 						' the file does not depend on the current culture.
 						Select Case Column.DataType
-							Case DataTypeEnum.Integer
+							Case DataTypeEnum.tInteger
 								ColumnValue = CInt(Value)
-							Case DataTypeEnum.DateTime
+							Case DataTypeEnum.tDate
 								ColumnValue = Format(Value, "yyyy-MM-dd HH:mm:ss")
-							Case DataTypeEnum.Currency, DataTypeEnum.Float
+							Case DataTypeEnum.tDecimal, DataTypeEnum.tDouble
 								ColumnValue = CDec(Value)
-							Case DataTypeEnum.Boolean, DataTypeEnum.Integer64, DataTypeEnum.StaticList
+							Case DataTypeEnum.tBoolean, DataTypeEnum.tLong, DataTypeEnum.tInteger
 								ColumnValue = CLng(Value)
-							Case DataTypeEnum.Text, DataTypeEnum.LongText
+							Case DataTypeEnum.tString, DataTypeEnum.tString
 								ColumnValue = CType(Value, String)
 						End Select
 

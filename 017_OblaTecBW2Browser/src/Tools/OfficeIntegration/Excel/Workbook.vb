@@ -389,7 +389,7 @@ Namespace Tools.OfficeIntegration.Excel
 				Dim Column = m_Sheet.Cells(1, Index).EntireColumn()
 
 				Select Case DataType
-					Case BW2Global.DataTypeEnum.ExactString
+					Case BW2Global.DataTypeEnum.tString
 						' The text format keeps values as typed, for example leading zeros.
 						Column.NumberFormat = "@"
 				End Select
@@ -402,7 +402,7 @@ Namespace Tools.OfficeIntegration.Excel
 			Public Sub FormatColumn(Index As Integer, DataType As BW2Global.DataTypeEnum, Alignment As TextAlignment)
 				Dim Column = m_Sheet.Cells(1, Index).EntireColumn()
 				Select Case DataType
-					Case BW2Global.DataTypeEnum.ExactString
+					Case BW2Global.DataTypeEnum.tString
 						Column.NumberFormat = "@"
 				End Select
 
@@ -708,7 +708,7 @@ Namespace Tools.OfficeIntegration.Excel
 									Select Case Prop.DataType
 										' OLE, HTML and image properties cannot be written as cell
 										' text, so their tags stay as they are.
-										Case BusinessProperty.BusinessPropertyDataTypeEnum.bwOLE, BusinessProperty.BusinessPropertyDataTypeEnum.bwHTML, BusinessProperty.BusinessPropertyDataTypeEnum.bwImage
+										Case BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, BusinessProperty.BusinessPropertyDataTypeEnum.tBinary, BusinessProperty.BusinessPropertyDataTypeEnum.tBytes
 											' Nothing to replace.
 										Case Else
 											Dim NewText As String = CStr(Prop.Value)

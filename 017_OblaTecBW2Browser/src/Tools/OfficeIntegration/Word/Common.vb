@@ -123,6 +123,7 @@ Namespace Tools.OfficeIntegration.Excel
             MyBase.new()
             m_Portal = Portal
             Try
+                Tools.OfficeIntegration.OfficeStandIn.EnsureLoaded()
                 m_Application = CreateObject("Excel.Application")
             Catch ex As Exception
                 ' ExcelInstalled is shared, so one failed start marks Excel as missing for every

@@ -275,7 +275,7 @@ Namespace Tools.OfficeIntegration.Word
             If BI Is Nothing Then Exit Sub
             Dim BP As BusinessProperty = BI.Properties(TagSpecifier)
             Select Case BP.DataType
-                Case BusinessProperty.BusinessPropertyDataTypeEnum.bpdtPicture, BusinessProperty.BusinessPropertyDataTypeEnum.bpdtFile, BusinessProperty.BusinessPropertyDataTypeEnum.bpdtDocument
+                Case BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, BusinessProperty.BusinessPropertyDataTypeEnum.tBinary, BusinessProperty.BusinessPropertyDataTypeEnum.tBinary
                     'File
                     Exit Sub
                 Case Else

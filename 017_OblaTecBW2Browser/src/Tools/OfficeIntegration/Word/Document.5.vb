@@ -19,39 +19,39 @@ Partial Public Class Document
                 .Spacing = 0
             End With
             With WTB.Borders
-                With .Item(WdBorders.wdBorderLeft)
+                With .Item(WdBorderType.wdBorderLeft)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
                     ' &HFF000000 is Word's automatic colour.
                     .Color = &HFF000000
                 End With
-                With .Item(WdBorders.wdBorderRight)
+                With .Item(WdBorderType.wdBorderRight)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
                     .Color = &HFF000000
                 End With
-                With .Item(WdBorders.wdBorderTop)
+                With .Item(WdBorderType.wdBorderTop)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
                     .Color = &HFF000000
                 End With
-                With .Item(WdBorders.wdBorderBottom)
+                With .Item(WdBorderType.wdBorderBottom)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
                     .Color = &HFF000000
                 End With
-                With .Item(WdBorders.wdBorderHorizontal)
+                With .Item(WdBorderType.wdBorderHorizontal)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
                     .Color = &HFF000000
                 End With
-                With .Item(WdBorders.wdBorderVertical)
+                With .Item(WdBorderType.wdBorderVertical)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
                     .Color = &HFF000000
                 End With
-                .Item(WdBorders.wdBorderDiagonalDown).LineStyle = WdLineStyle.wdLineStyleNone
-                .Item(WdBorders.wdBorderDiagonalUp).LineStyle = WdLineStyle.wdLineStyleNone
+                .Item(WdBorderType.wdBorderDiagonalDown).LineStyle = WdLineStyle.wdLineStyleNone
+                .Item(WdBorderType.wdBorderDiagonalUp).LineStyle = WdLineStyle.wdLineStyleNone
                 .Shadow = False
             End With
             alignedColumns = New Hashtable
@@ -125,7 +125,7 @@ Partial Public Class Document
                 Next
                 With .Cells
                     .VerticalAlignment = WdCellVerticalAlignment.wdCellAlignVerticalTop
-                    With .Borders.Item(WdBorders.wdBorderBottom)
+                    With .Borders.Item(WdBorderType.wdBorderBottom)
                         .LineStyle = WdLineStyle.wdLineStyleSingle
                         .LineWidth = WdLineWidth.wdLineWidth150pt
                         .Color = &HFF000000

@@ -2,7 +2,7 @@ Imports System.Runtime.InteropServices
 Imports System.Web
 Imports OblaTec.BW2Global.Database.Projects
 Imports OblaTec.BW2Browser.Tools.OfficeIntegration.Word
-Imports Nortavex = Nortavex.Shared
+Imports Nortavex.Shared
 Imports Microsoft.VisualBasic.FileIO
 Imports OblaTec.BW2Browser.Tools.Reporting
 

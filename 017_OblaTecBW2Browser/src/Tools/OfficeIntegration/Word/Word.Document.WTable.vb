@@ -59,7 +59,7 @@ Namespace Tools.OfficeIntegration.Word
                         Me.SetValue(Target, Table, RowOffset, TreeGridColumn.FieldIndex, TreeGridColumn.IsCheckBox)
                     Else
                         Dim TableColumn As Tools.Column = CType(Columns(CurrentColumnName), Tools.Column)
-                        Me.SetValue(Target, Table, RowOffset, TableColumn.Index, TableColumn.DataType = DataTypeEnum.BOOLEAN)
+                        Me.SetValue(Target, Table, RowOffset, TableColumn.Index, TableColumn.DataType = DataTypeEnum.tBoolean)
                     End If
                 Next
 
@@ -194,12 +194,12 @@ Namespace Tools.OfficeIntegration.Word
                     If Not BItem.Host.ControlNames.ContainsKey(TreeGridName) Then Return False
                     Dim t As Controls.TreeGrid = Nothing
                     Try
-                        t = CType(BItem.Host.Item(TreeGridName), Controls.TreeGrid)
+                        t = CType(BItem.Host.Control(TreeGridName), Controls.TreeGrid)
                     Catch ex As Exception
                         m_Document.Application.Portal.Trace.BW2Trace(ex, Me)
                         Return False
                     End Try
-                    If (t Is Nothing) OrElse t.Protection = PrivilegeEnum.NoAccess Then
+                    If (t Is Nothing) OrElse t.Protection = Forms.RoleProtector.ProtectionLevel.FullProtection Then
                         Return False
                     End If
 

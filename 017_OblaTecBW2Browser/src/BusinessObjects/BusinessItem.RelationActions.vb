@@ -1,0 +1,31 @@
+Imports Nortavex.ObjectModel
+
+Namespace BusinessObjects
+    Partial Public Class BusinessItem
+
+        ''' <summary>
+        ''' The items to relate to the given owners through the relation object; Nothing when this
+        ''' item offers no choice. Items that manage relations override it.
+        ''' </summary>
+        Public Overridable Function GetValueForManageRelationAction(ByVal relationObjectGuid As String, ByVal ownerKeys As IEnumerable(Of ItemUniqueId)) As Long() Implements IControlDataProvider.GetValueForManageRelationAction
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' Called after items were related through the relation object. Items that manage
+        ''' relations override it; the base item has nothing to do.
+        ''' </summary>
+        Public Overridable Function OnAddRelationAction(ByVal relationObjectGuid As String, ByVal values As Long()) As Task Implements IControlDataProvider.OnAddRelationAction
+            Return Task.CompletedTask
+        End Function
+
+        ''' <summary>
+        ''' Called after relations through the relation object were removed. Items that manage
+        ''' relations override it; the base item has nothing to do.
+        ''' </summary>
+        Public Overridable Function OnRemoveRelationAction(ByVal relationObjectGuid As String, ByVal values As Long()) As Task Implements IControlDataProvider.OnRemoveRelationAction
+            Return Task.CompletedTask
+        End Function
+
+    End Class
+End Namespace

@@ -1,0 +1,2 @@
+' The unit tests reach the Friend helpers (table internals, caches, script commands).
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("OblaTecBW2Browser.Tests")>

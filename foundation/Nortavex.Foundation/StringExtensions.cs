@@ -1,0 +1,16 @@
+namespace Nortavex
+{
+    /// <summary>
+    /// Text helpers of the Nortavex namespace.
+    /// </summary>
+    public static class StringExtensions
+    {
+        /// <summary>
+        /// The text itself, or the fallback when the text is null or "".
+        /// </summary>
+        public static string CoalesceNullOrEmpty(this string text, string fallback)
+        {
+            return string.IsNullOrEmpty(text) ? fallback : text;
+        }
+    }
+}
