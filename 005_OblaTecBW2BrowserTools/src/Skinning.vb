@@ -12,14 +12,14 @@ Imports OblaTec.BW2Browser.Forms 'Drawing, DrawDirection
 Public Class Skinning
     Private m_ImageCache As New Hashtable
     Private m_BrushCache As New Hashtable
-    Private m_App As OblaTec.BW2Browser.Forms.Application
+    Private m_App As OblaTec.BW2Browser.Application
     Private m_Font As Font = Nothing
     Private m_FontBold As Font = Nothing
     Private m_FilePath As String = ""
 
-    Public Sub New(ByVal Application As OblaTec.BW2Browser.Forms.Application)
+    Public Sub New(ByVal Application As OblaTec.BW2Browser.Application)
         m_App = Application
-        m_FilePath = Forms.Portal.CurrentInstance.Application.DataPath & "skins\"
+        m_FilePath = Portal.CurrentInstance.Application.DataPath & "skins\"
 
         If Directory.Exists(m_FilePath) Then
             
@@ -44,9 +44,9 @@ Public Class Skinning
     End Sub
 
 
-    Public Sub New(ByVal Application As OblaTec.BW2Browser.Forms.Application, ByVal subPath As String)
+    Public Sub New(ByVal Application As OblaTec.BW2Browser.Application, ByVal subPath As String)
         m_App = Application
-        m_FilePath = Forms.Portal.CurrentInstance.Application.DataPath & "skins\" & subPath
+        m_FilePath = Portal.CurrentInstance.Application.DataPath & "skins\" & subPath
 
         If Directory.Exists(m_FilePath) Then
 
@@ -890,6 +890,8 @@ Public Class Skinning
         DashedDotLine
         NoLine
         Image
+        None
+        Column
     End Enum
 
     Public Enum ColorStyle

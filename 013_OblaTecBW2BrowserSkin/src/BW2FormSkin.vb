@@ -84,7 +84,7 @@ Public Class BW2FormSkin
     Public Overridable ReadOnly Property ToolBarItemsLocation() As ToolBarItemsLocation _
       Implements IFormSkin.ToolBarItemsLocation
         Get
-            Return Forms.ToolBarItemsLocation.OnRight
+            Return ToolBarItemsLocation.Left
         End Get
     End Property
 
@@ -244,7 +244,7 @@ Public Class BW2FormSkin
 
         ' Hovered and Checked are separate bits, so each is tested on its own. The fill starts
         ' 3 px below the top and is 2 px shorter than rect.
-        If (buttonState And TitleBarButtonState.Hovered) = TitleBarButtonState.Hovered Then
+        If (buttonState And TitleBarButtonState.Hover) = TitleBarButtonState.Hover Then
             g.FillRectangle(backgroundBrush, rect.X, rect.Y + 3, rect.Width, rect.Height - 2)
         End If
 
@@ -259,7 +259,7 @@ Public Class BW2FormSkin
         ' A key not listed leaves imageKey Nothing, so only the background is drawn. An image
         ' the control skin does not return is also skipped.
         Select Case buttonKey
-            Case TitleBarButtonKey.Close
+            Case TitleBarButtonKey.Cross
                 imageKey = "titleBarButtonCross"
             Case TitleBarButtonKey.Maximize
                 imageKey = "titleBarButtonMaximize"
@@ -482,7 +482,7 @@ Public Class BW2FormSkin
             x -= m_Border.Right
         End If
 
-        Dim CloseButtonVisible As Boolean = (visibleButtons And TitleBarButtonKey.Close) = TitleBarButtonKey.Close
+        Dim CloseButtonVisible As Boolean = (visibleButtons And TitleBarButtonKey.Cross) = TitleBarButtonKey.Cross
         Dim CascadeButtonVisible As Boolean = (visibleButtons And TitleBarButtonKey.Cascade) = TitleBarButtonKey.Cascade
         Dim MaximizeButtonVisible As Boolean = (visibleButtons And TitleBarButtonKey.Maximize) = TitleBarButtonKey.Maximize
         Dim MinimizeButtonVisible As Boolean = (visibleButtons And TitleBarButtonKey.Minimize) = TitleBarButtonKey.Minimize

@@ -340,7 +340,7 @@ Partial Public Class Portal
             ' Fails before any state is changed, so the previous connect string is kept.
             Throw New PelriVexException("Cannot initialize connection with an empty url", "")
         End If
-        Dim connectionTypeName As String = "OblaTec.BW2Browser.Communication.WebIOConnection"
+        Dim connectionTypeName As String = "OblaTec.BW2Browser.Communication.HttpClientConnection"
         ' A name without an assembly qualifier only resolves from the calling assembly or
         ' mscorlib. Otherwise the application's registered connection types are consulted.
         m_ConnectionType = Type.GetType(connectionTypeName)
@@ -350,12 +350,10 @@ Partial Public Class Portal
         If m_ConnectionType Is Nothing Then
             Throw New PelriVexException("Could not load Connection class " & connectionTypeName, "")
         End If
-        Dim certificateConnectionTypeName As String = "OblaTec.BW2Browser.Communication.CertificateWebIOConnection"
+        Dim certificateConnectionTypeName As String = "OblaTec.BW2Browser.Communication.CertificateHttpClientConnection"
         m_CertificateConnectionType = Type.GetType(certificateConnectionTypeName)
         If m_CertificateConnectionType Is Nothing Then
             m_CertificateConnectionType = Me.Application.ConnectionTypes(certificateConnectionTypeName)
-        Else
-            m_CertificateConnectionType = m_ConnectionType
         End If
         ' Assigned only after both types resolved, so a thrown exception leaves the old connect
         ' string in place.

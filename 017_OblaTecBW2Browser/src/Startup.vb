@@ -35,6 +35,9 @@ Public Class Startup
         )
 
         'container
+        ' One settings object for the session: the login fills in the user, the portal the address.
+        ContainerFactory.RegisterInstance(Of Transport.CPortalConnectionSettings)(
+            Function(ByVal x) New Transport.CPortalConnectionSettings())
         ContainerFactory.RegisterInstance(Of ITimeService)(
             Function(ByVal x) New TimeService())
 

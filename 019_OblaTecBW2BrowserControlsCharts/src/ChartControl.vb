@@ -268,14 +268,14 @@ Public Class ChartControl
         m_TB = DirectCast(Application.Controls.CreateInstance("ToolBar", Me), ToolBar)
         ' Refresh stays off until the end of OnLayout.
         m_TB.IgnoreRefresh = True
-        m_TB.BorderStyle = ToolBarBorderStyle.Line
+        m_TB.BorderStyle = ToolBarBorderStyle.Frame
         m_TB.Size = New Size(Me.Size.Width, Application.CurrentStyle.Metrics.BarHeight)
         m_TB.Visible = m_DrawToolbar
     End Sub
 
     Private Sub InitFilter()
         m_FilterTB = DirectCast(Application.Controls.CreateInstance("FilterToolbar", Me), FilterToolbar)
-        m_FilterTB.BorderStyle = ToolBarBorderStyle.Line
+        m_FilterTB.BorderStyle = ToolBarBorderStyle.Frame
         ' Width 0 until ResizeFilterToolbar sets the real Rect.
         m_FilterTB.Position = New Point(0, m_TB.Size.Height)
         m_FilterTB.Size = New Size(0, Application.CurrentStyle.Metrics.BarHeight)
@@ -508,14 +508,14 @@ Public Class ChartControl
                 Dim RelatedColInternalName As String = IIf(IndexedCatColumn.TranslatedName = "", IndexedCatColumn.InternalName, IndexedCatColumn.TranslatedName).ToString()
                 Dim RelatedColFormat As String = IndexedCatColumn.TranslatedFormat
                 If dt.Columns.Exists(IndexedCatColumn.TranslatedColumnName) Then
-                    If Not dt.Columns(IndexedCatColumn.TranslatedColumnName).IsRelated Then
-                        dt.Columns.RefreshRelated(IndexedCatColumn.TranslatedColumnName, IndexedCatColumn.InternalName, dt.Columns(IndexedCatColumn.TranslatedColumnName).Index, RelatedColFormat, RelatedColInternalName, m_Portal, , BW2Global.DataTypeEnum.String)
+                    If Not dt.Columns.Column(IndexedCatColumn.TranslatedColumnName).IsRelated Then
+                        dt.Columns.RefreshRelated(IndexedCatColumn.TranslatedColumnName, IndexedCatColumn.InternalName, dt.Columns.Column(IndexedCatColumn.TranslatedColumnName).Index, RelatedColFormat, RelatedColInternalName, m_Portal, , BW2Global.DataTypeEnum.tString)
                     Else
-                        dt.Columns(IndexedCatColumn.TranslatedColumnName).Translate(RelatedColFormat, RelatedColInternalName)
-                        dt.Columns.UpdateChildren(dt.Columns(IndexedCatColumn.TranslatedColumnName).Index, IndexedCatColumn.InternalName, dt.Columns.Count - 1)
+                        dt.Columns.Column(IndexedCatColumn.TranslatedColumnName).Translate(RelatedColFormat, RelatedColInternalName)
+                        dt.Columns.UpdateChildren(dt.Columns.Column(IndexedCatColumn.TranslatedColumnName).Index, IndexedCatColumn.InternalName, dt.Columns.Count - 1)
                     End If
                 Else
-                    dt.Columns.AddRelated(IndexedCatColumn.TranslatedColumnName, IndexedCatColumn.InternalName, RelatedColFormat, RelatedColInternalName, m_Portal, , BW2Global.DataTypeEnum.String)
+                    dt.Columns.AddRelated(IndexedCatColumn.TranslatedColumnName, IndexedCatColumn.InternalName, RelatedColFormat, RelatedColInternalName, m_Portal, , BW2Global.DataTypeEnum.tString)
                 End If
             End If
         Next
@@ -526,14 +526,14 @@ Public Class ChartControl
                 Dim RelatedColInternalName As String = IIf(IndexedNumColumn.TranslatedName = "", IndexedNumColumn.InternalName, IndexedNumColumn.TranslatedName).ToString()
                 Dim RelatedColFormat As String = IndexedNumColumn.TranslatedFormat
                 If dt.Columns.Exists(IndexedNumColumn.TranslatedColumnName) Then
-                    If Not dt.Columns(IndexedNumColumn.TranslatedColumnName).IsRelated Then
-                        dt.Columns.RefreshRelated(IndexedNumColumn.TranslatedColumnName, IndexedNumColumn.InternalName, dt.Columns(IndexedNumColumn.TranslatedColumnName).Index, RelatedColFormat, RelatedColInternalName, m_Portal, , BW2Global.DataTypeEnum.String)
+                    If Not dt.Columns.Column(IndexedNumColumn.TranslatedColumnName).IsRelated Then
+                        dt.Columns.RefreshRelated(IndexedNumColumn.TranslatedColumnName, IndexedNumColumn.InternalName, dt.Columns.Column(IndexedNumColumn.TranslatedColumnName).Index, RelatedColFormat, RelatedColInternalName, m_Portal, , BW2Global.DataTypeEnum.tString)
                     Else
-                        dt.Columns(IndexedNumColumn.TranslatedColumnName).Translate(RelatedColFormat, RelatedColInternalName)
-                        dt.Columns.UpdateChildren(dt.Columns(IndexedNumColumn.TranslatedColumnName).Index, IndexedNumColumn.InternalName, dt.Columns.Count - 1)
+                        dt.Columns.Column(IndexedNumColumn.TranslatedColumnName).Translate(RelatedColFormat, RelatedColInternalName)
+                        dt.Columns.UpdateChildren(dt.Columns.Column(IndexedNumColumn.TranslatedColumnName).Index, IndexedNumColumn.InternalName, dt.Columns.Count - 1)
                     End If
                 Else
-                    dt.Columns.AddRelated(IndexedNumColumn.TranslatedColumnName, IndexedNumColumn.InternalName, RelatedColFormat, RelatedColInternalName, m_Portal, , BW2Global.DataTypeEnum.String)
+                    dt.Columns.AddRelated(IndexedNumColumn.TranslatedColumnName, IndexedNumColumn.InternalName, RelatedColFormat, RelatedColInternalName, m_Portal, , BW2Global.DataTypeEnum.tString)
                 End If
             End If
         Next
@@ -1289,7 +1289,7 @@ Public Class ChartControl
 
         ' Draw the chart area
         If m_HasData Then
-            Me.Skin.ControlSkin.DrawCell(Draw, New RectangleF(m_ChartArea.Position, m_ChartArea.Size), m_ChartStyle.BackgroundChartAreaColor, Color.Empty, OblaTec.BW2Browser.Skin.ColorStyle.None)
+            Me.Skin.ControlSkin.DrawCell(Draw, New RectangleF(m_ChartArea.Position, m_ChartArea.Size), m_ChartStyle.BackgroundChartAreaColor, Color.Empty, OblaTec.BW2Browser.Skin.ColorStyle.Normal)
         End If
 
         ' Drawing axes
@@ -1790,21 +1790,21 @@ Public Class ChartControl
         ' Adding the Color menu Item
         m_MnuColors = New ListItems(True)
         With m_MnuColors
-            .Add(CInt(ChartRender.Colors.Type.ColorFull), "BW2ChartColorPaletteColorful", "PaletteFat")
-            .Add(CInt(ChartRender.Colors.Type.Pastel), "BW2ChartColorPalettePastelShade", "PalettePastelle")
-            .Add(CInt(ChartRender.Colors.Type.HighContrast), "BW2ChartColorPaletteHighContrast", "PaletteHighContrast")
+            .Add(CInt(ChartRender.Colors.Type.Fat), "BW2ChartColorPaletteColorful", "PaletteFat")
+            .Add(CInt(ChartRender.Colors.Type.Pastelle), "BW2ChartColorPalettePastelShade", "PalettePastelle")
+            .Add(CInt(ChartRender.Colors.Type.HightContrast), "BW2ChartColorPaletteHighContrast", "PaletteHighContrast")
             .Add(CInt(ChartRender.Colors.Type.UniBlue), "BW2ChartColorPaletteUniBlue", "PaletteUniBlue")
             .Add(CInt(ChartRender.Colors.Type.UniGreen), "BW2ChartColorPaletteUniGreen", "PaletteUniGreen")
             .Add(CInt(ChartRender.Colors.Type.UniRed), "BW2ChartColorPaletteUniRed", "PaletteUniRed")
             .Add(CInt(ChartRender.Colors.Type.UniYellow), "BW2ChartColorPaletteUniYellow", "PaletteUniYellow")
             .Add(CInt(ChartRender.Colors.Type.ShadesBlue), "BW2ChartColorPaletteShadesBlue", "PaletteShadesBlue")
             .Add(CInt(ChartRender.Colors.Type.ShadesGreen), "BW2ChartColorPaletteShadesGreen", "PaletteShadesGreen")
-            .Add(CInt(ChartRender.Colors.Type.ShadesRed), "BW2ChartColorPaletteShadesRed", "PaletteShadesRed")
+            .Add(CInt(ChartRender.Colors.Type.ShadedRed), "BW2ChartColorPaletteShadesRed", "PaletteShadesRed")
             .Add(CInt(ChartRender.Colors.Type.ShadesYellow), "BW2ChartColorPaletteShadesYellow", "PaletteShadesYellow")
         End With
         ' ColorFull is only the initial mark; UpdateToolbar later selects the selected series'
         ' palette.
-        m_MnuColors(CInt(ChartRender.Colors.Type.ColorFull)).Selected = True
+        m_MnuColors(CInt(ChartRender.Colors.Type.Fat)).Selected = True
 
         Me.MenuItem.AddImageList(GUID & "DropDownColor", m_MnuColors, 90, "")
         Toolbar.Add(Me.MenuItem(GUID & "DropDownColor"), False, Me.m_CellIndex)
@@ -2826,7 +2826,7 @@ Public Class ChartControl
     ''' </summary>
     Private Function FormatAxisTextValue(ByVal Axis As ChartAxes.Axis, ByVal NodeIndex As Int32) As String
         Dim sb As New StringBuilder()
-        Dim arrlist As ArrayList = CType(Axis.Item(NodeIndex).Value, ArrayList)
+        Dim arrlist As ArrayList = CType(Axis.Node(NodeIndex).Value, ArrayList)
 
         For i As Int32 = 0 To arrlist.Count - 1
             Dim aTextValue As String = ""
@@ -2986,7 +2986,7 @@ Public Class ChartControl
     ''' <summary>
     ''' When unhandled, the function returns Nothing.
     ''' </summary>
-    Public Function IDColumn() As String
+    Public Function IDColumn() As String Implements IFilterable.IDColumn
         Dim arg As New OnFilterIDColumn()
         Container.RaiseControlEvent(Me, arg)
         If (arg.Handled) Then
@@ -2994,7 +2994,7 @@ Public Class ChartControl
         End If
     End Function
 
-    Public Function FilterKeys() As String
+    Public Function FilterKeys() As String Implements IFilterable.FilterKeys
         Dim arg As New OnFilterKeys()
         Container.RaiseControlEvent(Me, arg)
         If (arg.Handled) Then
@@ -3002,7 +3002,7 @@ Public Class ChartControl
         End If
     End Function
 
-    Public Function FilterWizardConfigurationKey() As String
+    Public Function FilterWizardConfigurationKey() As String Implements IFilterable.FilterWizardConfigurationKey
         Dim arg As New OnFilterWizardKey()
         Container.RaiseControlEvent(Me, arg)
         If (arg.Handled) Then
@@ -3013,7 +3013,7 @@ Public Class ChartControl
     ''' <summary>
     ''' When unhandled, an empty key matches and any other key gives False.
     ''' </summary>
-    Public Function IsMatching(ByVal Key As String) As Boolean
+    Public Function IsMatching(ByVal Key As String) As Boolean Implements IFilterable.IsMatching
         Dim arg As New OnFilterMatching()
         arg.Key = Key
         Container.RaiseControlEvent(Me, arg)
@@ -3189,9 +3189,9 @@ Public Class ChartControl
             Dim plotBy As OfficeIntegration.Excel.Chart.PlotBy
             ' Row plotting matches the row layout ExcelSetData writes for a single category
             ' level; multi-level categories are written as columns.
-            plotBy = OfficeIntegration.Excel.Chart.PlotBy.PlotByRow
+            plotBy = OfficeIntegration.Excel.Chart.PlotBy.Rows
             If (Me.m_IsMultiXAxis) Then
-                plotBy = OfficeIntegration.Excel.Chart.PlotBy.PlotByColumn
+                plotBy = OfficeIntegration.Excel.Chart.PlotBy.Columns
             End If
 
             chart.SetData(sheet, plotBy)
@@ -3291,9 +3291,9 @@ Public Class ChartControl
                 ' series ExcelSetSerieChartType gives a Pie.
                 If Not (Serie.Type = ChartRender.ChartType.Pie) OrElse Not (i.LegendIndex > 0) Then
                     If (Serie.Type = ChartRender.ChartType.Pie Or Serie.Type = ChartRender.ChartType.Donut) Then
-                        Value = Serie.CircleAxis.Item(i.CategoryIndex).Value
+                        Value = Serie.CircleAxis.Node(i.CategoryIndex).Value
                     Else
-                        Value = Me.m_Axes.GetXAxis.Item(i.CategoryIndex).Value
+                        Value = Me.m_Axes.GetXAxis.Node(i.CategoryIndex).Value
                     End If
 
                     ' The cell's row is the legend's row. Its column is the category's
@@ -3334,9 +3334,9 @@ Public Class ChartControl
 
                 If Not (Serie.Type = ChartRender.ChartType.Pie) OrElse Not (i.LegendIndex > 0) Then
                     If (Serie.Type = ChartRender.ChartType.Pie Or Serie.Type = ChartRender.ChartType.Donut) Then
-                        Value = Serie.CircleAxis.Item(i.CategoryIndex).Value
+                        Value = Serie.CircleAxis.Node(i.CategoryIndex).Value
                     Else
-                        Value = Me.m_Axes.GetXAxis.Item(i.CategoryIndex).Value
+                        Value = Me.m_Axes.GetXAxis.Node(i.CategoryIndex).Value
                     End If
                     Sheet.Value(Me.GetIndexXAxisValues(Value, XAxisValues) + 2, (sIndex + i.LegendIndex)) = NodeValue.ToString
                 End If
@@ -3543,7 +3543,7 @@ Public Class ChartControl
         ' Add main axes also for excel table
         If (Not RefAxis Is Nothing) Then
             For i As Int32 = 0 To RefAxis.CountNodes() - 1
-                XAxisValues.Add(RefAxis.Item(i).Value)
+                XAxisValues.Add(RefAxis.Node(i).Value)
             Next
         End If
 
@@ -3579,18 +3579,18 @@ Public Class ChartControl
                         If XAxisValues.Count() > 0 Then
 
                             For a As Int32 = intInsertLastColIndex To XAxisValues.Count - 1
-                                intComp = CompareValues(XAxisValues.Item(a), aSerie.CircleAxis.Item(j).Value)
+                                intComp = CompareValues(XAxisValues.Item(a), aSerie.CircleAxis.Node(j).Value)
 
                                 If intComp < 0 Then
                                     arrInsertIndex.Add(a + 1)
-                                    arrAdditonalData.Add(aSerie.CircleAxis.Item(j).Value)
+                                    arrAdditonalData.Add(aSerie.CircleAxis.Node(j).Value)
                                 ElseIf intComp = 0 Then
                                     intInsertLastColIndex = intInsertLastColIndex + 1
                                     Exit For
                                 End If
                             Next
                         Else
-                            XAxisValues.Add(aSerie.CircleAxis.Item(j).Value)
+                            XAxisValues.Add(aSerie.CircleAxis.Node(j).Value)
                             intInsertLastColIndex = intInsertLastColIndex + 1
                         End If
                     Next

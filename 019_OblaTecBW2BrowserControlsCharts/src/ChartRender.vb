@@ -647,7 +647,7 @@ Public Class ChartRender
 					If i = Axis.CountNodes Then
 						StartNode = Axis.EndPoint
 					Else
-						StartNode = Axis.Item(i).Position
+						StartNode = Axis.Node(i).Position
 					End If
 
 					EndNode = StartNode
@@ -892,6 +892,207 @@ Public Class ChartRender
 
 #End Region
 
+
+#Region "Series"
+	''' <summary>
+	''' Draws every visible series into the chart area, in series order, from the node positions
+	''' the series computed. Bars run from their top point down by the value scaled to the Y axis;
+	''' lines and areas join the points of one legend and keep a hit region per legend; pies and
+	''' donuts fill their slices from each node's start angle, with separators in BackColor.
+	''' </summary>
+	Public Sub DrawSeries(ByVal ChartArea As ChartControl.DrawContainer, ByVal Series As ChartSeries, ByVal Axes As ChartAxes, ByVal BackColor As Color)
+		m_ChartArea = ChartArea
+		Dim g As Graphics =m_Draw.GetGraphics()
+		g.SetClip(New RectangleF(ChartArea.Position.X, ChartArea.Position.Y, ChartArea.Size.Width + 1, ChartArea.Size.Height + 1))
+		Try
+			For s As Integer =0 To Series.Count() - 1
+				Dim Serie As ChartSeries.Serie =Series(s)
+				If Not Serie.Visible OrElse Serie.Count() = 0 Then
+					Continue For
+				End If
+
+				Select Case Serie.Type
+					Case ChartType.Bar, ChartType.StackedBar
+						DrawBarSerie(g, Serie, Axes)
+					Case ChartType.Line
+						DrawLineSerie(g, Serie, Axes)
+					Case ChartType.Area
+						DrawAreaSerie(g, Serie, Axes)
+					Case ChartType.Pie
+						DrawPieSerie(g, Serie, BackColor)
+					Case ChartType.Donut
+						DrawDonutSerie(g, Serie, BackColor)
+				End Select
+			Next s
+		Catch ex As Exception
+			m_chart.Portal.Trace.Log(ex, m_chart)
+		Finally
+			g.ResetClip()
+		End Try
+	End Sub
+
+	Private Sub DrawBarSerie(ByVal g As Graphics, ByVal Serie As ChartSeries.Serie, ByVal Axes As ChartAxes)
+		Dim XAxis As ChartAxes.Axis =Axes.GetXAxis()
+		Dim YAxis As ChartAxes.Axis =Axes.GetYAxis()
+		Dim YMax As Double =YAxis.GetYMaxNodeValue()
+		If YMax <= 0 Then
+			Return
+		End If
+		Dim Colors As ArrayList =GetColors(Serie)
+
+		For Each Node As ChartSeries.SerieNode In Serie.Nodes
+			Dim Height As Single =CSng(CDbl(Node.Value) * YAxis.Length / YMax)
+			If Height <= 0 Then
+				Continue For
+			End If
+			Dim BarColor As Color =CType(Colors(Node.LegendIndex Mod Colors.Count), Color)
+			Using b As New SolidBrush(GetColor(Serie, BarColor))
+				g.FillRectangle(b, Node.DataPoint.X, Node.DataPoint.Y, Serie.SerieWidth, Height)
+			End Using
+		Next Node
+
+		DrawBarRenderText(Serie, XAxis)
+	End Sub
+
+	Private Function GetLegendPoints(ByVal Serie As ChartSeries.Serie, ByVal LegendIndex As Integer) As ArrayList
+		Dim Points As New ArrayList()
+		For Each Node As ChartSeries.SerieNode In Serie.GetNodesByLegend(LegendIndex)
+			Points.Add(Node.DataPoint)
+		Next Node
+		Return Points
+	End Function
+
+	Private Function CountLegendSlots(ByVal Serie As ChartSeries.Serie) As Integer
+		If Serie.Legend.Count > 0 Then
+			Return Serie.Legend.Count
+		End If
+		Return 1
+	End Function
+
+	Private Sub DrawLineSerie(ByVal g As Graphics, ByVal Serie As ChartSeries.Serie, ByVal Axes As ChartAxes)
+		Dim Colors As ArrayList =GetColors(Serie)
+		For l As Integer =0 To CountLegendSlots(Serie) - 1
+			Dim Points As ArrayList =GetLegendPoints(Serie, l)
+			If Points.Count = 0 Then
+				Serie(l) = Nothing
+				Continue For
+			End If
+			Dim LineColor As Color =GetColor(Serie, CType(Colors(l Mod Colors.Count), Color))
+			Using p As New Pen(LineColor, Serie.LineWidth)
+				For i As Integer =1 To Points.Count - 1
+					g.DrawLine(p, CType(Points(i - 1), PointF), CType(Points(i), PointF))
+				Next i
+			End Using
+			Using b As New SolidBrush(LineColor)
+				For Each Point As PointF In Points
+					g.FillEllipse(b, Point.X - Serie.LineWidth, Point.Y - Serie.LineWidth, Serie.LineWidth * 2, Serie.LineWidth * 2)
+				Next Point
+			End Using
+			Serie(l) = GetLineLegendRegion(Points, Axes, Serie)
+		Next l
+	End Sub
+
+	Private Sub DrawAreaSerie(ByVal g As Graphics, ByVal Serie As ChartSeries.Serie, ByVal Axes As ChartAxes)
+		Dim XAxis As ChartAxes.Axis =Axes.GetXAxis()
+		Dim Colors As ArrayList =GetColors(Serie)
+		For l As Integer =0 To CountLegendSlots(Serie) - 1
+			Dim DataPoints As ArrayList =GetLegendPoints(Serie, l)
+			If DataPoints.Count = 0 Then
+				Serie(l) = Nothing
+				Continue For
+			End If
+			' The outline starts and ends on the X axis, so the closed path is the area under the
+			' points.
+			Dim Points As New ArrayList()
+			Points.Add(New PointF(CType(DataPoints(0), PointF).X, XAxis.Position.Y))
+			Points.AddRange(DataPoints)
+			Points.Add(New PointF(CType(DataPoints(DataPoints.Count - 1), PointF).X, XAxis.Position.Y))
+
+			Dim AreaColor As Color =CType(Colors(l Mod Colors.Count), Color)
+			Dim Path As GraphicsPath =GetAreaNodeRegion(XAxis, Points, 0)
+			Using b As New SolidBrush(GetColor(Serie, AreaColor))
+				g.FillPath(b, Path)
+			End Using
+			Using p As New Pen(AreaColor, Serie.LineWidth)
+				For i As Integer =1 To DataPoints.Count - 1
+					g.DrawLine(p, CType(DataPoints(i - 1), PointF), CType(DataPoints(i), PointF))
+				Next i
+			End Using
+			Serie(l) = New Region(Path)
+		Next l
+	End Sub
+
+	Private Sub DrawPieSerie(ByVal g As Graphics, ByVal Serie As ChartSeries.Serie, ByVal BackColor As Color)
+		CalculatePiePosition(Serie)
+		Dim Rect As New RectangleF(m_PiePoint.X, m_PiePoint.Y, m_PieWidth, m_PieWidth)
+		If Rect.Width <= 0 Then
+			Return
+		End If
+
+		For l As Integer =0 To CountLegendSlots(Serie) - 1
+			Dim SumLegend As Single =CSng(Serie.SumValueByLegend(l))
+			If SumLegend = 0 Then
+				Continue For
+			End If
+			Dim Nodes As List(Of ChartSeries.SerieNode) =Serie.GetNodesByLegend(l)
+			Dim Colors As ArrayList =GetColors(Serie, Nodes.Count)
+			For i As Integer =0 To Nodes.Count - 1
+				Dim Node As ChartSeries.SerieNode =Nodes(i)
+				Dim Sweep As Single =360 * CSng(Node.Value) / SumLegend
+				If Sweep <= 0 Then
+					Continue For
+				End If
+				Using b As New SolidBrush(GetColor(Serie, CType(Colors(i Mod Colors.Count), Color)))
+					g.FillPie(b, Rect.X, Rect.Y, Rect.Width, Rect.Height, Node.StartAngle, Sweep)
+				End Using
+				Using p As New Pen(BackColor)
+					g.DrawPie(p, Rect.X, Rect.Y, Rect.Width, Rect.Height, Node.StartAngle, Sweep)
+				End Using
+			Next i
+		Next l
+	End Sub
+
+	Private Sub DrawDonutSerie(ByVal g As Graphics, ByVal Serie As ChartSeries.Serie, ByVal BackColor As Color)
+		Dim NoCategory As Integer =Serie.CircleAxis.CountNodes()
+		If NoCategory <= 0 Then
+			Return
+		End If
+		CalculatePiePosition(Serie, NoCategory)
+		Dim Colors As ArrayList =GetColors(Serie)
+
+		' The last category is the outer ring; each ring inward is SerieWidth narrower, as in
+		' the series' hit test.
+		For c As Integer =0 To NoCategory - 1
+			Dim SumCat As Single =CSng(Serie.SumValueByCategory(c))
+			If SumCat = 0 Then
+				Continue For
+			End If
+			Dim Radius As Single =Serie.Radius - (NoCategory - 1 - c) * Serie.SerieWidth
+			Dim Rect As New RectangleF(Serie.IPoint.X - Radius, Serie.IPoint.Y - Radius, Radius * 2, Radius * 2)
+			For l As Integer =0 To CountLegendSlots(Serie) - 1
+				Dim Node As ChartSeries.SerieNode =Serie.GetSerieNode(c, l)
+				If Node.Value Is Nothing Then
+					Continue For
+				End If
+				Dim Sweep As Single =360 * CSng(Node.Value) / SumCat
+				If Sweep <= 0 Then
+					Continue For
+				End If
+				Using r As Region =GetDonutSerieRegion(Rect, Serie.SerieWidth, Node.StartAngle, Sweep)
+					Using b As New SolidBrush(GetColor(Serie, CType(Colors(l Mod Colors.Count), Color)))
+						g.FillRegion(b, r)
+					End Using
+				End Using
+				Dim Separator As GraphicsPath =GetDonutSerieLine(Serie.IPoint, Radius, Serie.SerieWidth, Node.StartAngle, Sweep)
+				If Separator IsNot Nothing Then
+					Using p As New Pen(BackColor)
+						g.DrawPath(p, Separator)
+					End Using
+				End If
+			Next l
+		Next c
+	End Sub
+#End Region
 
 #Region "Bar Render"
 	Public Sub DrawBarRenderText(Serie As ChartSeries.Serie, XAxis As ChartAxes.Axis)
@@ -1419,7 +1620,7 @@ Public Class ChartRender
 					For c As Integer =0 To CountNo
 						Dim LegendName As String = serie.SerieCaptionName & " (" & serie.Legend.GetLegend(c).Caption & ")"
 
-						m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X - OffsetText, Y, Width, SLegendSize), LegendName, TextAlignment.NearXY, TextCutter.Ellipsis)
+						m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X - OffsetText, Y, Width, SLegendSize), LegendName, TextAlignment.Left, TextCutter.Points)
 
 						Y +=(SLegendSize + LEGEND_NODE_LINE_SPACE*2)
 						Dim Nodes As List(Of ChartSeries.SerieNode) = serie.GetNodesByLegend(c)
@@ -1434,8 +1635,8 @@ Public Class ChartRender
 							Dim aux As Color =CType(nodeColors(Indx), Color)
 							' A cell-coloured square offset by 1 px is drawn first as a shadow,
 							' then the colour swatch on top.
-							m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X + OffsetSquare, Y + OffsetSquare, 10, 10), m_ChartStyle.CellColor, Color.Empty, ColorStyle.Flat)
-							m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X, Y, 10, 10), aux, Color.Empty, ColorStyle.Flat)
+							m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X + OffsetSquare, Y + OffsetSquare, 10, 10), m_ChartStyle.CellColor, Color.Empty, ColorStyle.Normal)
+							m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X, Y, 10, 10), aux, Color.Empty, ColorStyle.Normal)
 
 							Dim NodeText As String = FormatXAxisNodeValue(serie, serie.CircleAxis, CType(serie.CircleAxis(Node.CategoryIndex).Value, ArrayList))
 							If NodeText.Equals("") Then
@@ -1444,7 +1645,7 @@ Public Class ChartRender
 
 							' The text box starts 3 px higher so that its text lines up with the
 							' 10 px swatch.
-							m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X + 10 + 5, Y - OffsetText, Width, SLegendSize), NodeText, TextAlignment.NearXY, TextCutter.Ellipsis)
+							m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X + 10 + 5, Y - OffsetText, Width, SLegendSize), NodeText, TextAlignment.Left, TextCutter.Points)
 
 							Y +=(SLegendSize + LEGEND_NODE_LINE_SPACE)
 						Next i
@@ -1458,12 +1659,12 @@ Public Class ChartRender
 						If serie.Legend.Count() = 0 Then
 							Dim aux As Color =CType(Colors(0), Color)
 
-							m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X + OffsetSquare, Y + OffsetSquare, 10, 10), m_ChartStyle.CellColor, Color.Empty, ColorStyle.Flat)
-							m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X, Y, 10, 10), aux, Color.Empty, ColorStyle.Flat)
-							m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X + 10 + 5, Y - OffsetText, Width, SLegendSize), serie.SerieCaptionName, TextAlignment.NearXY, TextCutter.Ellipsis)
+							m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X + OffsetSquare, Y + OffsetSquare, 10, 10), m_ChartStyle.CellColor, Color.Empty, ColorStyle.Normal)
+							m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X, Y, 10, 10), aux, Color.Empty, ColorStyle.Normal)
+							m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X + 10 + 5, Y - OffsetText, Width, SLegendSize), serie.SerieCaptionName, TextAlignment.Left, TextCutter.Points)
 						Else
 
-							m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X - OffsetText, Y, Width, SLegendSize), serie.SerieCaptionName, TextAlignment.NearXY, TextCutter.Ellipsis)
+							m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X - OffsetText, Y, Width, SLegendSize), serie.SerieCaptionName, TextAlignment.Left, TextCutter.Points)
 							Y +=(SLegendSize + LEGEND_NODE_LINE_SPACE*2)
 						End If
 					End If
@@ -1473,13 +1674,13 @@ Public Class ChartRender
 						Dim Indx As Integer =c Mod Colors.Count
 						Dim aux As Color =CType(Colors(Indx), Color)
 
-						m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X + OffsetSquare, Y + OffsetSquare, 10, 10), m_ChartStyle.CellColor, Color.Empty, ColorStyle.Flat)
-						m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X, Y, 10, 10), aux, Color.Empty, ColorStyle.Flat)
+						m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X + OffsetSquare, Y + OffsetSquare, 10, 10), m_ChartStyle.CellColor, Color.Empty, ColorStyle.Normal)
+						m_chart.Skin.ControlSkin.DrawCell(m_Draw, New Rectangle(X, Y, 10, 10), aux, Color.Empty, ColorStyle.Normal)
 
 						Dim Caption As String = GetTranslatedText(Legend.Caption)
 						Dim strCaption As String = IIf(Caption = "", translationService.GetTranslationByKey("empty"), Caption).ToString()
 
-						m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X + 10 + 5, Y - OffsetText, Width, SLegendSize), strCaption, TextAlignment.NearXY, TextCutter.Ellipsis)
+						m_chart.Skin.ControlSkin.DrawText(m_Draw, New Rectangle(X + 10 + 5, Y - OffsetText, Width, SLegendSize), strCaption, TextAlignment.Left, TextCutter.Points)
 
 						Y +=(SLegendSize + LEGEND_NODE_LINE_SPACE)
 					Next c

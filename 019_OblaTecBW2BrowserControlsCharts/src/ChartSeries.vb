@@ -761,7 +761,7 @@ Public Class ChartSeries
                     ' Rows sharing a category and legend merge into one node. The point is
                     ' recomputed from the running sum, so the last row decides where it sits.
                     MyNode.Value = CDbl(MyNode.Value) + CDbl(m_TblData.GetValue(i, m_ColData.InternalName))
-                    Dim CatNode As ChartAxes.Node = CategoryAxis.Item(MyNode.CategoryIndex)
+                    Dim CatNode As ChartAxes.Node = CategoryAxis.Node(MyNode.CategoryIndex)
                     ' The bar height is scaled linearly to the value axis. Value 50, axis
                     ' length 200 and GetYMaxNodeValue 100 give 100, and the point sits that
                     ' far above the category's Y. ValueAxis must be passed for Bar, Area and
@@ -781,7 +781,7 @@ Public Class ChartSeries
                     Node.Value = m_TblData.GetValue(i, m_ColData.InternalName)
                     Node.Visible = True
 
-                    Dim CatNode As ChartAxes.Node = CategoryAxis.Item(Node.CategoryIndex)
+                    Dim CatNode As ChartAxes.Node = CategoryAxis.Node(Node.CategoryIndex)
 
                     Dim Y As Single = CSng(Node.Value) * ValueAxis.Length / CSng(ValueAxis.GetYMaxNodeValue)
                     Dim MultiplySeries As Single = SerieNoSpace + (4 * Node.LegendIndex) + Node.LegendIndex
@@ -803,7 +803,7 @@ Public Class ChartSeries
                 ListYPos = New ArrayList
                 Dim CatNode As ChartAxes.Node
                 For i As Integer = 0 To CategoryAxis.CountNodes - 1
-                    CatNode = CategoryAxis.Item(i)
+                    CatNode = CategoryAxis.Node(i)
                     Dim FloatYPos As Single = CatNode.Position.Y
                     ListYPos.Add(FloatYPos)
                 Next
@@ -846,7 +846,7 @@ Public Class ChartSeries
                         Dim MyNode As SerieNode = m_Nodes(NodeIndex)
                         Dim MyFactorValue As Double = CDbl(m_TblData.GetValue(i, m_ColData.InternalName))
                         MyNode.Value = CDbl(MyNode.Value) + MyFactorValue
-                        Dim CatNode As ChartAxes.Node = CategoryAxis.Item(MyNode.CategoryIndex)
+                        Dim CatNode As ChartAxes.Node = CategoryAxis.Node(MyNode.CategoryIndex)
 
                         ' Only the newly added row's value raises the stack, not the merged
                         ' total. Values 30 then 20 on axis length 100 with max 100 move the
@@ -862,7 +862,7 @@ Public Class ChartSeries
                         Node.Value = m_TblData.GetValue(i, m_ColData.InternalName)
                         Node.Visible = True
 
-                        Dim CatNode As ChartAxes.Node = CategoryAxis.Item(Node.CategoryIndex)
+                        Dim CatNode As ChartAxes.Node = CategoryAxis.Node(Node.CategoryIndex)
                         Dim Y As Single = CSng(Node.Value) * ValueAxis.Length / CSng(ValueAxis.GetMaxValue)
                         ' The data point is the top edge of this segment, which is also the
                         ' bottom of the next one.
@@ -988,7 +988,7 @@ Public Class ChartSeries
                     Next
                 Else
 
-                    Dim ListCatValues As ArrayList = CType(m_CircleAxis.Item(i).Value, ArrayList)
+                    Dim ListCatValues As ArrayList = CType(m_CircleAxis.Node(i).Value, ArrayList)
                     SumValueAtCategory = GetSumValueByCategory(ListCatValues)
                     Dim ListRowIndex As ArrayList = GetRowIndexByCategory(ListCatValues, False)
 
@@ -1325,7 +1325,7 @@ Public Class ChartSeries
                     MyNode.Value = YValue
                     MyNode.Visible = True
 
-                    Dim CatNode As ChartAxes.Node = CategoryAxis.Item(MyNode.CategoryIndex)
+                    Dim CatNode As ChartAxes.Node = CategoryAxis.Node(MyNode.CategoryIndex)
                     Dim Y As Single = CSng(MyNode.Value) * ValueAxis.Length / CSng(ValueAxis.GetMaxValue)
                     Dim MultiplySeries As Single = SerieNoSpace + (4 * MyNode.LegendIndex) + MyNode.LegendIndex
                     MyNode.DataPoint = New PointF(CatNode.Position.X + (m_SerieSpace * MultiplySeries) + m_PriorityOffset, CatNode.Position.Y - Y)
@@ -1340,7 +1340,7 @@ Public Class ChartSeries
                 ListYPos = New ArrayList
                 Dim CatNode As ChartAxes.Node
                 For i As Integer = 0 To CategoryAxis.CountNodes - 1
-                    CatNode = CategoryAxis.Item(i)
+                    CatNode = CategoryAxis.Node(i)
                     Dim FloatYPos As Single = CatNode.Position.Y
                     ListYPos.Add(FloatYPos)
                 Next
@@ -1371,7 +1371,7 @@ Public Class ChartSeries
                     MyNode.LegendIndex = j
                     MyNode.Value = YValue
                     MyNode.Visible = True
-                    Dim CatNode As ChartAxes.Node = CategoryAxis.Item(MyNode.CategoryIndex)
+                    Dim CatNode As ChartAxes.Node = CategoryAxis.Node(MyNode.CategoryIndex)
                     Dim Y As Single = CSng(MyNode.Value) * ValueAxis.Length / CSng(ValueAxis.GetMaxValue)
                     ListYPos(MyNode.CategoryIndex) = CSng(ListYPos(MyNode.CategoryIndex)) - Y
                     MyNode.DataPoint = New PointF(CatNode.Position.X + m_SerieSpace, CSng(ListYPos(MyNode.CategoryIndex)))
@@ -1552,7 +1552,7 @@ Public Class ChartSeries
             Dim Rows As New Dictionary(Of String, Double)
 
             For RowIndex As Integer = 0 To m_TblData.RowCount - 1
-                Dim Val As New Text.StringBuilder
+                Dim Val As New System.Text.StringBuilder
                 For Each catColumn As Column In m_ColCatAxis
                     Dim Value As Object = m_TblData.GetValue(RowIndex, catColumn.InternalName)
                     Val.Append(IIf(Value Is Nothing, "", Value).ToString)
@@ -1598,7 +1598,7 @@ Public Class ChartSeries
                 Dim DateTimeValue As DateTime = CDate(m_TblData.GetValue(RowIndex, ColumnCategory.InternalName))
                 ' Rows outside the selected day, week or month are ignored.
                 If CompareDateTimeValue(DateTimeValue, SelectedDate, TimeScaleType) Then
-                    Dim Val As New Text.StringBuilder
+                    Dim Val As New System.Text.StringBuilder
                     Val.Append(GetDateTimeString(DateTimeValue, TimeScaleType))
                     Val.Append("_")
                     If m_Type <> ChartRender.ChartType.StackedBar Then
@@ -1635,7 +1635,7 @@ Public Class ChartSeries
             For RowIndex As Integer = 0 To m_TblData.RowCount - 1
                 Dim DateTimeValue As DateTime = CDate(m_TblData.GetValue(RowIndex, m_ColCatAxis(0).InternalName))
                 If DateTimeValue.Year = SelectedYear Then
-                    Dim Val As New Text.StringBuilder
+                    Dim Val As New System.Text.StringBuilder
                     ' The key is year and month, so the maximum is taken over monthly sums
                     ' within SelectedYear.
                     Val.Append(SelectedYear.ToString + "_" + DateTimeValue.Month.ToString)

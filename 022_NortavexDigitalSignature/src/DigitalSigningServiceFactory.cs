@@ -7,6 +7,7 @@ using System.Xml.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Diagnostics;
+using Nortavex.Diagnostics.Extensions;
 using Nortavex.DigitalSignature.ExternalSigner;
 using Nortavex.DigitalSignature.NortavexAisService;
 using Nortavex.DocumentServer.DigitalSignature;

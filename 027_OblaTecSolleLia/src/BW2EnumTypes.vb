@@ -199,7 +199,9 @@ Namespace Security
     Public Enum EncryptionMethod
         None = 0
         RC2_128Bit
-        AES128
+        ''' <summary>the 128-bit method under the name the login and the server use; the login
+        ''' sends the encrypted 20-byte salt as 27 bytes, which this method gives</summary>
+        AES128 = RC2_128Bit
         ''' <summary>AES with a 256-bit key</summary>
         Aes
         ''' <summary>the method the portal is set to use</summary>

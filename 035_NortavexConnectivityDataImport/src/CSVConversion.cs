@@ -110,7 +110,9 @@ namespace Nortavex.Connectivity.DataImport
             _OnProgress(0, "Data conversion");
 
             var index = 0;
-            using (var reader = new CsvReader(new StreamReader(m_File), ColumnNamesInFirstRow, Separator, TextQualifier, Escape, Comment, ValueTrimmingOptions.None))
+            // Only the first block of a file starts with the header row; later blocks hold data
+            // rows only.
+            using (var reader = new CsvReader(new StreamReader(m_File), ColumnNamesInFirstRow && m_Headers == null, Separator, TextQualifier, Escape, Comment, ValueTrimmingOptions.None))
             {
                 if (reader.FieldCount == 0)
                 {

@@ -56,7 +56,7 @@ Namespace Forms
         ''' True when the current user develops solutions (a member of the solution developers'
         ''' role); such users see technical details in messages.
         ''' </summary>
-        Friend Function IsUserSolutionDeveloper() As Boolean
+        Protected Friend Function IsUserSolutionDeveloper() As Boolean
             Return m_Portal IsNot Nothing AndAlso m_Portal.User IsNot Nothing AndAlso m_Portal.User.IsSolutionDeveloper
         End Function
 

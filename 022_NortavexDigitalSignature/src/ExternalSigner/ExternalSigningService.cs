@@ -1,5 +1,6 @@
 using System.Diagnostics;
 using Nortavex.Diagnostics;
+using Nortavex.Diagnostics.Extensions;
 using Nortavex.DocumentServer.DigitalSignature;
 
 namespace Nortavex.DigitalSignature.ExternalSigner

@@ -9,9 +9,10 @@ namespace Nortavex.DigitalSignature.ExternalSigner
     public class TestCertificateSigner : IExternalSigner
     {
         /// <summary>
-        /// The OID must match the hash algorithm used to produce the digest passed to GetSignature.
+        /// The OID must match the hash algorithm used to produce the digest passed to GetSignature
+        /// (PdfDocumentSignatureHandler hashes with SHA-256).
         /// </summary>
-        private readonly HashAlgorithmType hashAlgorithmType = HashAlgorithmType.SHA512;
+        private readonly HashAlgorithmType hashAlgorithmType = HashAlgorithmType.SHA256;
         private readonly Pkcs7Signer signer;
         public TestCertificateSigner()
         {
@@ -27,8 +28,8 @@ namespace Nortavex.DigitalSignature.ExternalSigner
 
         public ExternalSignerData GetSignerData()
         {
-            // Signature type with 8000 as the size value and no responder URIs.
-            return new ExternalSignerData(ExternalSignatureType.Signature, 8000, null, null);
+            // PKCS#7 signature type with 8000 as the size value and no responder URIs.
+            return new ExternalSignerData(ExternalSignatureType.Pkcs7, 8000, null, null);
         }
     }
 }

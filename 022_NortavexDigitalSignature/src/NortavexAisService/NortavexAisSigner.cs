@@ -9,6 +9,7 @@ using System.Net.Http;
 using System.Security.Cryptography.X509Certificates;
 using System.Text;
 using Nortavex.Diagnostics;
+using Nortavex.Diagnostics.Extensions;
 using Nortavex.DigitalSignature.ExternalSigner;
 using Nortavex.DocumentServer.DigitalSignature;
 using Nortavex.ObjectModel;
@@ -181,9 +182,9 @@ namespace Nortavex.DigitalSignature.NortavexAisService
                 new Uri("http://crl.swissdigicert.ch/sdcs-tss4.1.crl"),
                 new Uri("http://crl.swissdigicert.ch/sdcs-root4.crl ")
                  };
-            // Estimate type with 15000 as the size value; these URIs are passed in the OCSP
+            // PAdES type with 15000 as the size value; these URIs are passed in the OCSP
             // responder list.
-            return new ExternalSignerData(ExternalSignatureType.Estimate, 15000, ocspResponderUris, null);
+            return new ExternalSignerData(ExternalSignatureType.PAdES, 15000, ocspResponderUris, null);
         }
 
         private class SignRequest

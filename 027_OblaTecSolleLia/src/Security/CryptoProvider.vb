@@ -499,10 +499,6 @@ safety:
                             sc = SymmetricAlgorithm.Create("RC2")
                             ReDim Preserve byBV(15)
                             ReDim Preserve reallyshort(15)
-                        Case EncryptionMethod.AES128
-                            sc = Aes.Create()
-                            ReDim Preserve byBV(15)
-                            ReDim Preserve reallyshort(15)
                         Case EncryptionMethod.Aes
                             sc = Aes.Create()
                             ReDim Preserve byBV(31)
@@ -694,10 +690,6 @@ safety:
 
                         Case EncryptionMethod.RC2_128Bit
                             sc = SymmetricAlgorithm.Create("RC2")
-                            ReDim Preserve bv(15)
-                            ReDim Preserve shortbv(15)
-                        Case EncryptionMethod.AES128
-                            sc = Aes.Create()
                             ReDim Preserve bv(15)
                             ReDim Preserve shortbv(15)
                         Case EncryptionMethod.Aes

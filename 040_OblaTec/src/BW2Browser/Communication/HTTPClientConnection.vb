@@ -366,7 +366,7 @@ retry_connection:
         Using responseStream = Await m_httpResponseMessage.Content.ReadAsStreamAsync
 
             Dim b1(1) As Byte
-            responseStream.Read(b1, 0, 2)
+            Dim firstBytes As Integer = responseStream.Read(b1, 0, 2)
             ' The first two bytes are compared with the gzip signature 1F 8B, so a compressed
             ' reply is recognised by its content and not by any response header.
             If b1(0) = &H1F AndAlso b1(1) = &H8B Then
@@ -406,6 +406,8 @@ retry_connection:
                     Dim len As Integer
                     Dim recvbytes As Integer = 0
 
+                    ' The two bytes read for the gzip check are the start of the reply.
+                    result.Write(b1, 0, firstBytes)
                     len = responseStream.Read(buffer, 0, buffer.Length)
                     While len > 0
                         result.Write(buffer, 0, len)

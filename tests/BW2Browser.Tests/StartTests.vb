@@ -1,0 +1,113 @@
+Imports System.Diagnostics
+Imports System.Threading
+
+''' <summary>
+''' Starts the client program the way the README does (mono out/BW2Browser.exe with
+''' MONO_IOMAP=all, on the display of the test run) and works its windows with xdotool.
+''' </summary>
+Public Class StartTests
+
+    Private Shared ReadOnly Root As String = FindRoot()
+    Private Const PortalGuid As String = "5e0b7c1a-3d64-4f0e-9a51-2c8f4d7e6b13"
+
+    Private Shared Function FindRoot() As String
+        Dim dir As String = Path.GetDirectoryName(GetType(StartTests).Assembly.Location)
+        Do Until File.Exists(Path.Combine(dir, "Suite.sln"))
+            dir = Path.GetDirectoryName(dir.TrimEnd(Path.DirectorySeparatorChar))
+        Loop
+        Return dir
+    End Function
+
+    Private Shared Function StartMono(exe As String, args As String, output As Text.StringBuilder) As Process
+        Dim info As New ProcessStartInfo("mono", """" & Path.Combine(Root, "out", exe) & """ " & args) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True,
+            .WorkingDirectory = Path.Combine(Root, "out")}
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Dim p As New Process With {.StartInfo = info}
+        AddHandler p.OutputDataReceived, Sub(s, e) SyncLockAppend(output, e.Data)
+        AddHandler p.ErrorDataReceived, Sub(s, e) SyncLockAppend(output, e.Data)
+        p.Start()
+        p.BeginOutputReadLine()
+        p.BeginErrorReadLine()
+        Return p
+    End Function
+
+    Private Shared Sub SyncLockAppend(sb As Text.StringBuilder, line As String)
+        If line Is Nothing Then Return
+        SyncLock sb
+            sb.AppendLine(line)
+        End SyncLock
+    End Sub
+
+    Private Shared Function XDoTool(args As String) As String
+        Dim info As New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Using p = Process.Start(info)
+            Dim result = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Return result.Trim()
+        End Using
+    End Function
+
+    Private Shared Function WaitFor(condition As Func(Of Boolean), seconds As Integer) As Boolean
+        Dim until = DateTime.Now.AddSeconds(seconds)
+        Do Until condition()
+            If DateTime.Now > until Then Return False
+            Thread.Sleep(500)
+        Loop
+        Return True
+    End Function
+
+    Private Shared Function WindowShown(name As String) As Boolean
+        Return XDoTool("search --onlyvisible --name """ & name & """") <> ""
+    End Function
+
+    ''' <summary>
+    ''' Logs in as administrator with an empty password and returns once the program's message
+    ''' about the login is shown; then answers it and cancels the next login, which ends the program.
+    ''' </summary>
+    Private Shared Sub LoginAndCancel(client As Process)
+        Assert.True(WaitFor(Function() WindowShown("^Login - Local portal$"), 120), "no login window")
+        XDoTool("type administrator")
+        XDoTool("key Return")
+        Assert.True(WaitFor(Function() WindowShown("^BW2Browser$"), 120), "no message after the login")
+        XDoTool("key Return")
+        Assert.True(WaitFor(Function() WindowShown("^Login - Local portal$"), 60), "the login was not asked again")
+        XDoTool("key Escape")
+        Assert.True(client.WaitForExit(60000), "the program did not end after the login was cancelled")
+    End Sub
+
+    <Fact>
+    Public Sub LoginIsRefusedByThePortalServersLicenceCheck()
+        Dim serverOutput As New Text.StringBuilder()
+        Dim connect = Environment.GetEnvironmentVariable("PELRIVEX_CONNECT")
+        If String.IsNullOrEmpty(connect) Then
+            connect = "Driver={MariaDB Unicode};Socket=" & Path.Combine(Root, "018_OblaTecPelriVex", ".data", "mysqld.sock") & ";Database=pelrivex;User=root"
+        End If
+        Dim server = StartMono("OblaTec.PelriVex.exe", "--portal=" & PortalGuid & " ""--connect=" & connect & """", serverOutput)
+        Try
+            Assert.True(WaitFor(Function() serverOutput.ToString().Contains("PelriVex serves portal"), 120), serverOutput.ToString())
+            Dim client = StartMono("BW2Browser.exe", "", New Text.StringBuilder())
+            Try
+                LoginAndCancel(client)
+            Finally
+                If Not client.HasExited Then client.Kill()
+            End Try
+            Dim log = serverOutput.ToString()
+            Assert.Contains("User Login Request: administrator", log)
+            Assert.Contains("No valid license.", log)
+        Finally
+            If Not server.HasExited Then server.Kill()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UnreachablePortalGivesTheProgramsMessage()
+        ' Nothing answers on the portal's address while this test runs alone on the port.
+        Dim client = StartMono("BW2Browser.exe", "", New Text.StringBuilder())
+        Try
+            LoginAndCancel(client)
+        Finally
+            If Not client.HasExited Then client.Kill()
+        End Try
+    End Sub
+End Class

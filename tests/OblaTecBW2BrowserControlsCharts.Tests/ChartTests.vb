@@ -1,0 +1,152 @@
+Imports System.Drawing
+Imports Nortavex
+
+Public Class ChartTests
+
+    Private Class Translations
+        Implements ITranslationService
+
+        Public Function GetTranslationByKey(key As String) As String Implements ITranslationService.GetTranslationByKey
+            Return key
+        End Function
+
+        Public Function GetTranslationByKey(key As String, languageNumber As Integer) As String Implements ITranslationService.GetTranslationByKey
+            Return key
+        End Function
+    End Class
+
+    Shared Sub New()
+        ContainerFactory.Register(Of ITranslationService)(Function(c) New Translations())
+    End Sub
+
+    Private Shared Function YAxis(maxValue As Double) As ChartAxes.Axis
+        Dim axis As New ChartAxes.Axis(ChartAxes.AxisType.AxisY, ChartRender.ChartType.Bar)
+        axis.CreateYAxisNodes(maxValue)
+        Return axis
+    End Function
+
+    Private Shared Function NewNode(x As Single, y As Single, value As Object, Optional legend As Integer = 0, Optional startAngle As Single = 0) As ChartSeries.SerieNode
+        Dim n As New ChartSeries.SerieNode()
+        n.DataPoint = New PointF(x, y)
+        n.Value = value
+        n.LegendIndex = legend
+        n.StartAngle = startAngle
+        n.Visible = True
+        Return n
+    End Function
+
+    <Theory>
+    <InlineData(73.0, 75.0, 5.0)>
+    <InlineData(340.0, 350.0, 50.0)>
+    <InlineData(7.0, 8.0, 1.0)>
+    <InlineData(0.0, 10.0, 2.0)>
+    Public Sub YAxisRoundsTheMaximumUpToAReadableTopWithEvenSteps(max As Double, top As Double, stepValue As Double)
+        Dim axis As ChartAxes.Axis = YAxis(max)
+
+        Assert.Equal(top, axis.GetYMaxNodeValue())
+        Assert.Equal(CInt(top / stepValue) + 1, axis.CountNodes())
+        Assert.Equal(stepValue, CDbl(axis(1).Value) - CDbl(axis(0).Value))
+    End Sub
+
+    <Fact>
+    Public Sub AddingYNodesContinuesTheScaleWithTheSameStep()
+        Dim axis As ChartAxes.Axis = YAxis(73)
+
+        axis.AddNodes(2)
+
+        Assert.Equal(85.0, axis.GetYMaxNodeValue())
+    End Sub
+
+    <Fact>
+    Public Sub BarHitTestCoversTheColumnDownToTheXAxis()
+        Dim serie As New ChartSeries.Serie("s")
+        serie.Type = ChartRender.ChartType.Bar
+        serie.SerieWidth = 10
+        serie.Nodes.Add(NewNode(20, 50, 5.0))
+
+        Assert.Equal(5.0, serie.GetSerieNodeByPosition(25, 90, New PointF(0, 100)).Value)
+        Assert.Null(serie.GetSerieNodeByPosition(35, 90, New PointF(0, 100)).Value)
+        Assert.Null(serie.GetSerieNodeByPosition(25, 40, New PointF(0, 100)).Value)
+    End Sub
+
+    <Fact>
+    Public Sub PieHitTestFindsTheSliceByAngle()
+        Dim serie As New ChartSeries.Serie("s")
+        serie.Type = ChartRender.ChartType.Pie
+        serie.IPoint = New PointF(100, 100)
+        serie.Radius = 50
+        ' 1 of 4 is a quarter from twelve o'clock, 3 of 4 the rest.
+        serie.Nodes.Add(NewNode(0, 0, 1.0, 0, -90))
+        serie.Nodes.Add(NewNode(0, 0, 3.0, 0, 0))
+
+        Assert.Equal(1.0, serie.GetSerieNodeByPosition(120, 80, PointF.Empty).Value)
+        Assert.Equal(3.0, serie.GetSerieNodeByPosition(80, 120, PointF.Empty).Value)
+        Assert.Null(serie.GetSerieNodeByPosition(190, 190, PointF.Empty).Value)
+    End Sub
+
+    Private Shared Function Render(series As ChartSeries, axes As ChartAxes, size As Size) As Bitmap
+        Dim target As New Bitmap(size.Width, size.Height)
+        Using g As Graphics = Graphics.FromImage(target)
+            g.Clear(Color.White)
+            Dim draw As New OblaTec.BW2Browser.Forms.Drawing(Color.White)
+            draw.StartSession(g, Point.Empty, size)
+            draw.GetGraphics().Clear(Color.White)
+            Dim r As New ChartRender(Nothing, New OblaTec.BW2Browser.Skin.ChartStyle())
+            r.Draw = draw
+            Dim area As New ChartControl.DrawContainer()
+            area.Position = New PointF(0, 0)
+            area.Size = New SizeF(size.Width, size.Height)
+            r.DrawSeries(area, series, axes, Color.White)
+            draw.EndSession()
+            draw.Blit(g, Point.Empty)
+        End Using
+        Return target
+    End Function
+
+    Private Shared Function Axes() As ChartAxes
+        Dim a As New ChartAxes()
+        Dim x As New ChartAxes.Axis(ChartAxes.AxisType.AxisX, ChartRender.ChartType.Bar)
+        x.Position = New PointF(0, 100)
+        x.Length = 100
+        Dim y As ChartAxes.Axis = YAxis(100)
+        y.Position = New PointF(0, 0)
+        y.Length = 100
+        a.AddAxis(x)
+        a.AddAxis(y)
+        Return a
+    End Function
+
+    <Fact>
+    Public Sub BarsAreFilledFromTheirTopDownByTheScaledValueInThePaletteColour()
+        Dim serie As New ChartSeries.Serie("s")
+        serie.Type = ChartRender.ChartType.Bar
+        serie.Visible = True
+        serie.SerieWidth = 10
+        serie.Nodes.Add(NewNode(20, 50, 50.0))
+        Dim series As New ChartSeries()
+        series.Add(serie)
+
+        Using bmp As Bitmap = Render(series, Axes(), New Size(120, 120))
+            Assert.Equal(Color.FromArgb(81, 121, 214).ToArgb(), bmp.GetPixel(25, 75).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(25, 40).ToArgb())
+            Assert.Equal(Color.White.ToArgb(), bmp.GetPixel(40, 75).ToArgb())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DrawnAreasKeepTheAreaUnderThePointsAsHitRegion()
+        Dim serie As New ChartSeries.Serie("s")
+        serie.Type = ChartRender.ChartType.Area
+        serie.Visible = True
+        serie.Nodes.Add(NewNode(10, 50, 50.0))
+        serie.Nodes.Add(NewNode(90, 20, 80.0))
+        Dim series As New ChartSeries()
+        series.Add(serie)
+        Dim a As ChartAxes = Axes()
+
+        Render(series, a, New Size(120, 120)).Dispose()
+
+        Assert.True(serie.IsContains(50, 90, a.GetYAxis()))
+        Assert.False(serie.IsContains(50, 20, a.GetYAxis()))
+    End Sub
+End Class
