@@ -1,7 +1,8 @@
 Imports System.IO
 
 ''' <summary>
-''' One client application per test run, started from a temporary folder holding a portals.xml,
+''' One client application per test run, started from a temporary folder holding a portals.xml
+''' and a copy of the skin assembly,
 ''' so that the skin finds Application.CurrentInstance and its style colours.
 ''' </summary>
 Public Class AppFixture
@@ -19,6 +20,10 @@ Public Class AppFixture
                 ' The application joins its paths with backslashes; both spellings are written.
                 File.WriteAllText(Path.Combine(startup, "portals.xml"), xml)
                 File.WriteAllText(startup & "\portals.xml", xml)
+                ' The skin assembly lies in the DLL folder, where BusinessItems finds its classes
+                ' as it does in the client's program folder.
+                Dim skinDll As String = GetType(BW2DefaultSkin).Assembly.Location
+                File.Copy(skinDll, Path.Combine(startup, Path.GetFileName(skinDll)))
                 m_App = New OblaTec.BW2Browser.Application(startup, startup)
             End If
             Return m_App
