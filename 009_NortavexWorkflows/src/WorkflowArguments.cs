@@ -25,7 +25,7 @@ namespace Nortavex.Workflows
         protected override void OnCreate()
         {
             base.OnCreate();
-            Properties.Add("Runtime_WorkflowArgument_CanCancel", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
+            Properties.Add("Runtime_WorkflowArgument_CanCancel", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
         }
 
         /// <summary>
@@ -50,16 +50,16 @@ namespace Nortavex.Workflows
                     // and all other integers become Int32, so long values are narrowed.
                     if (p.Name.EndsWith("_ID"))
                     {
-                        Properties.Add(p.Name, BusinessProperty.BusinessPropertyDataTypeEnum.BusinessItem, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
+                        Properties.Add(p.Name, BusinessProperty.BusinessPropertyDataTypeEnum.tID, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
                     }
                     else
                     {
-                        Properties.Add(p.Name, BusinessProperty.BusinessPropertyDataTypeEnum.Int32, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
+                        Properties.Add(p.Name, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
                     }
                 }
                 else
                 {
-                    Properties.Add(p.Name, BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
+                    Properties.Add(p.Name, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
                 }
                 Properties[p.Name].ReadOnly = false;
                 Properties[p.Name].RequiresValue = true;

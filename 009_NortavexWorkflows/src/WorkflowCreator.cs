@@ -2,13 +2,11 @@ using System;
 using System.Diagnostics;
 using System.Activities;
 using System.Activities.Statements;
-using System.Activities.DynamicUpdate;
 using Microsoft.VisualBasic.Activities;
 using Nortavex.Diagnostics.Extensions;
 
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Forms;
-using OblaTec.BW2Browser.Forms.Extension;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
 using OblaTec.BW2Browser.BusinessObjects;
@@ -17,19 +15,15 @@ using Nortavex.ObjectModel;
 using System.Collections.Generic;
 using System.Collections.Concurrent;
 using System.Collections.ObjectModel;
-using OblaTec.BW2Browser.Forms.Extension.Controls;
 using OblaTec.BW2Browser.Tools;
 using System.IO;
-using Nortavex.IO;
 using System.Runtime.DurableInstancing;
 using System.Xml.Linq;
 using System.Threading;
 using System.ServiceModel;
 using System.Activities.XamlIntegration;
 using System.Xaml;
-using OblaTec.BW2Browser.Tcp;
 using System.Text;
-using OblaTec.BW2Browser.Tools.Security;
 
 namespace Nortavex.Workflows
 {
@@ -71,7 +65,7 @@ namespace Nortavex.Workflows
             WorkflowApplication.CreateDefaultInstanceOwner(storeInstance, null, WorkflowIdentityFilter.Any); // Create an owner
             unloadAllEvent = null;
             WorkflowInstances = new Dictionary<Guid, WorkflowInstanceData>();
-            m_portal.Application.Logoff += new Application.LogoffEventHandler(UnloadAllInstances);
+            m_portal.Application.Logoff += new OblaTec.BW2Browser.Application.LogoffEventHandler(UnloadAllInstances);
         }
 
         /// <summary>

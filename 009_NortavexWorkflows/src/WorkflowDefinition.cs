@@ -6,7 +6,6 @@ using System.Text;
 using OblaTec.BW2Global;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Reports;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Forms;
@@ -25,7 +24,7 @@ namespace Nortavex.Workflows
         {
             base.OnCreate();
 
-            Properties.Add("Runtime_RelatedItem_ID", BusinessProperty.BusinessPropertyDataTypeEnum.NumberType, true, PropertyInfo.ContentType.Public, 0);
+            Properties.Add("Runtime_RelatedItem_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, true, PropertyInfo.ContentType.ctNormal, 0);
 
             InitMemberButtons();
         }
@@ -259,7 +258,7 @@ namespace Nortavex.Workflows
 
             for (int i = 0; i < templatesIds.RowCount; i++)
             {
-                ITemplateSelector template = (ITemplateSelector)OpenItem(Convert.ToInt64(templatesIds.GetValue(i, 0)), BusinessItem.OpenStyle.ReadOnly, null);
+                ITemplateSelector template = (ITemplateSelector)OpenItem(Convert.ToInt64(templatesIds.GetValue(i, 0)), BusinessItem.OpenStyle.OpenReadOnly, null);
                 try
                 {
                     BusinessItem activityCopy = template.CreateCopy(dbs, 0);
@@ -293,7 +292,7 @@ namespace Nortavex.Workflows
                 // The new version is always numbered 1 and left unpublished, since the copy starts
                 // its own version history; its LastVersion was set to "0" above.
                 WorkflowDefinitionVersion vcopy = (WorkflowDefinitionVersion)CreateItem("579f97b2-0d95-4776-957e-6a63be273005");
-                vcopy.CopyFrom(OpenItem(Convert.ToInt64(templatesIds.GetValue("WorkflowDefinitionVersion_ID")), BusinessItem.OpenStyle.ReadWrite, null));
+                vcopy.CopyFrom(OpenItem(Convert.ToInt64(templatesIds.GetValue("WorkflowDefinitionVersion_ID")), BusinessItem.OpenStyle.OpenForWrite, null));
 
                 vcopy.Properties["WorkflowDefinitionVersion_Version"].Value = "1";
                 vcopy.Properties["WorkflowDefinitionVersion_WorkflowDefinition_ID"].Value = new ResolveID(copy.UniqueId, true);
@@ -316,7 +315,7 @@ namespace Nortavex.Workflows
 
             return copy;
         }
-        [CallableAction(CallableActionMode.Public)]
+        [CallableAction(CallableActionMode.None)]
         public void CreateCopy()
         {
             CreateCopy(0);
@@ -353,16 +352,16 @@ namespace Nortavex.Workflows
                 Save();
             }
 
-            BusinessItem.MessageBoxButton buttonPressed = BusinessItem.MessageBoxButton.OK;
-            long selectorID = Browse("c07ee693-abdb-459d-bb8c-17cefbf79e32", "", "", "", true, out buttonPressed);
+            MessageBoxButton buttonPressed = MessageBoxButton.OK;
+            long selectorID = Browse("c07ee693-abdb-459d-bb8c-17cefbf79e32", "", "", "", true, ref buttonPressed);
 
             // Nothing is imported when the browse is cancelled or no selector is chosen.
-            if (buttonPressed != BusinessItem.MessageBoxButton.Cancel && selectorID != 0)
+            if (buttonPressed != MessageBoxButton.Cancel && selectorID != 0)
             {
                 BusinessItem bi = null;
                 try
                 {
-                    bi = OpenItem(selectorID, BusinessItem.OpenStyle.ReadOnly, null);
+                    bi = OpenItem(selectorID, BusinessItem.OpenStyle.OpenReadOnly, null);
 
                     ((ITemplateSelector)bi).CreateCopy(this.ID);
                 }
@@ -392,14 +391,14 @@ namespace Nortavex.Workflows
         {
             try
             {
-                Control ctrl = Host.Controls["TGActivityTemplateSelectors"];
+                Control ctrl = Host["TGActivityTemplateSelectors"];
                 if (ctrl != null)
                 {
                     TreeGrid tg = (TreeGrid)ctrl;
 
                     // The toolbar button is added once per grid; later layouts only update the
                     // menu's enabled state.
-                    if (!tg.ToolBar.Exists("CopyActivityTemplateSelector"))
+                    if (!tg.ToolBar.get_Exists("CopyActivityTemplateSelector"))
                     {
                         int column = tg.ToolBar.AddCell(false);
 

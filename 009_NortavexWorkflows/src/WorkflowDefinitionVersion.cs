@@ -48,7 +48,7 @@ namespace Nortavex.Workflows
             if (Properties["WorkflowDefinitionVersion_Published"].HasChanged && Convert.ToBoolean(Properties["WorkflowDefinitionVersion_Published"].Value))
             {
                 long wdId = Convert.ToInt64(Properties["WorkflowDefinitionVersion_WorkflowDefinition_ID"].Value);
-                BusinessItem wd = base.OpenItem(wdId, OpenStyle.OpenToSave, null);
+                BusinessItem wd = base.OpenItem(wdId, OpenStyle.OpenForWrite, null);
                 wd.Properties["WorkflowDefinition_LastVersion"].ManagedValue = Properties["WorkflowDefinitionVersion_Version"].Value;
                 wd.SaveAndCloseToDBScript(dbs, false);
             }
@@ -73,7 +73,7 @@ namespace Nortavex.Workflows
 
             for (int i = 0; i < t.RowCount; i++)
             {
-                Portal.CurrentInstance.OpenItem(Convert.ToInt64(t.GetValue(i, "WorkflowInstance_ID")), OpenStyle.OpenToSave, null).Delete();
+                Portal.CurrentInstance.OpenItem(Convert.ToInt64(t.GetValue(i, "WorkflowInstance_ID")), OpenStyle.OpenForWrite, null).Delete();
             }
 
             long idParentDefinition = Convert.ToInt64(Properties["WorkflowDefinitionVersion_WorkflowDefinition_ID"].Value);
@@ -102,6 +102,8 @@ namespace Nortavex.Workflows
                 // so the editor refreshes with it.
                 if (sender.Name.Equals("WorkflowXAMLEditor"))
                 {
+#if WPF
+                    // The activity control (WPF) is built only where WPF exists; see the project file.
                     acts = Properties["WorkflowDefinitionVersion_DefinitionXML"].GetControls().Where(item => item.Name.Equals("WorkflowActivityControl"));
 
                     if (acts.Count() > 0)
@@ -109,9 +111,11 @@ namespace Nortavex.Workflows
                         ctl = acts.First();
                         ((WorkflowActivityControl)ctl).UpdatePropertyValue();
                     }
+#endif
 
                     sender.RefreshData();
                 }
+#if WPF
                 else if (sender.Name.Equals("WorkflowActivityControl"))
                 {
                     // When the activity control appears, it reloads from the current definition
@@ -125,6 +129,7 @@ namespace Nortavex.Workflows
                     }
 
                 }
+#endif
             }
         }
     }

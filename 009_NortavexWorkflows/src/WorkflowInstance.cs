@@ -14,7 +14,7 @@ namespace Nortavex.Workflows
     {
         protected override void OnCreate()
         {
-            Properties.Add("WorkflowDefinitionVersion_DefinitionXML", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
+            Properties.Add("WorkflowDefinitionVersion_DefinitionXML", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
         }
 
         public static void OnOpenItemInternal(long ItemID, OblaTec.BW2Browser.Infos.BusinessObjectInfo boi, OblaTec.BW2Browser.Database.DBScript dbs)

@@ -79,7 +79,7 @@ namespace Nortavex.Workflows
             }
             catch (BW2CancelledException)
             {
-                Status = ResultCode.Cancelled;
+                Status = ResultCode.Interrupted;
             }
             catch (Exception ex)
             {

@@ -1,9 +1,4 @@
-using OblaTec.BW2Browser.Actions;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Common;
-using OblaTec.BW2Browser.Queues;
-using OblaTec.BW2Browser.WorkFlows;
-using OblaTec.Common;
 
 namespace Nortavex.Workflows
 {
@@ -20,7 +15,7 @@ namespace Nortavex.Workflows
 		Running,
 		Idle,
 		Finished,
-		Faulted,
-		Canceled
+		Failed,
+		Cancelled
 	}
 }

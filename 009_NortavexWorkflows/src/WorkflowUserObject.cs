@@ -1,8 +1,6 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.WorkFlows;
-using OblaTec.Common;
 
 namespace Nortavex.Workflows
 {

@@ -10,5 +10,13 @@ Public Module BW2GlobalModule
         If s Is Nothing Then Return "NULL"
         Return "'" & Replace(s, "'", "''") & "'"
     End Function
+
+    ''' <summary>
+    ''' Any other value (a number from C#, say) as the SQL string literal of its text. Taking
+    ''' Object leaves Visual Basic calls on the text overload as they were, and unambiguous.
+    ''' </summary>
+    Public Function CDBStr(ByVal value As Object) As String
+        Return CDBStr(CStr(value))
+    End Function
 End Module
 End Namespace

@@ -19,7 +19,7 @@ namespace Nortavex.Workflows.Actions
                 using (var dbss = Portal.CurrentInstance.CreateDBScript())
                 {
                     // Cache update and server events are suppressed during the save, then a single
-                    // Cache_ItemModified event is posted separately.
+                    // UpdateEvent is posted separately.
                     dbss.AutomaticCacheUpdate = false;
                     dbss.SuppressServerEvents = true;
                     dbss.AddBeginTransaction();
@@ -31,12 +31,12 @@ namespace Nortavex.Workflows.Actions
                 {
                     dbs.AddBeginTransaction();
                     dbs.AddCommitAllTransactionsOnExecute();
-                    Portal.CurrentInstance.PostServerEvent(dbs, OblaTec.BW2Global.ServerEventEnum.Cache_ItemModified, id, objId);
+                    Portal.CurrentInstance.PostServerEvent(dbs, OblaTec.BW2Global.ServerEventEnum.UpdateEvent, id, objId);
                     if (Portal.CurrentInstance.Application.Interactive)
                     {
                         // In interactive mode the event script runs on the UI thread through
                         // Application.Invoke.
-                        Portal.CurrentInstance.Application.Invoke((System.Action)(() => dbs.Execute()));
+                        Portal.CurrentInstance.Application.Invoke((System.Action)(() => dbs.Execute()), null);
                     }
                     else
                     {

@@ -3,12 +3,8 @@ using System.Activities;
 using System.Activities.Presentation;
 using System.Windows;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Actions;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Common;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Xomnia;
-using OblaTec.Common;
 
 namespace Nortavex.Workflows.Actions
 {

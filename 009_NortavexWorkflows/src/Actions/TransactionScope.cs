@@ -4,9 +4,7 @@ using System.ComponentModel;
 using System.Linq;
 using System.Activities;
 using System.Activities.Presentation;
-using System.Activities.DynamicUpdate;
 using System.Activities.Statements;
-using OblaTec.BW2Browser.Actions;
 using OblaTec.BW2Browser.Database;
 
 namespace Nortavex.Workflows.Actions

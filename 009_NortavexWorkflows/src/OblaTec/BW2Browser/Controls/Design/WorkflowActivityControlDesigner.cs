@@ -10,13 +10,13 @@ namespace OblaTec.BW2Browser.Controls.Design
     {
         protected override void OnCreate()
         {
-            Properties.Add("IsInstance", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
-            Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
-            Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
-            Properties.Add("ActivityPropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
-            Properties.Add("VariablesPropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
-            Properties.Add("ExceptionPropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
-            Properties.Add("StatusPropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Undefined, 0);
+            Properties.Add("IsInstance", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("ActivityPropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("VariablesPropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("ExceptionPropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("StatusPropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 
             // The handler is attached before IsInstance gets its first value, so setting false
             // below runs through the same read-only logic as later changes.
