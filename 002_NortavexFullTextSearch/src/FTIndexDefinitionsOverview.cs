@@ -10,15 +10,8 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.JobEngine;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.ClientServerCommon;
-using OblaTec.BW2Browser.ProgressWindow;
 using OblaTec.BW2Browser.Messages;
-using OblaTec.BW2Browser.Requests;
-using OblaTec.BW2Browser.Registry;
 using OblaTec.BW2Global;
-using OblaTec.BW2Global.SqlServer;
-using OblaTec.BW2Global.Storage.Schema;
-using Nortavex.Shared;
 using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.FullTextSearch

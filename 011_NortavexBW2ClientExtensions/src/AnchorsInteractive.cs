@@ -39,7 +39,7 @@ namespace Nortavex.BW2Client.Extensions
 
                 businessItem.Properties["Runtime_Anchors"].ListItems = items;
 
-                return businessItem.ShowDialog() != BusinessItem.BW2DialogResult.dlgOK
+                return businessItem.ShowDialog() != BusinessItem.BW2DialogResult.OK
                     ? null
                     : businessItem.Properties["Runtime_AnchorName"].ValueAsString;
             }
@@ -77,7 +77,7 @@ namespace Nortavex.BW2Client.Extensions
 
                 businessItem.Properties["Runtime_Anchors"].ListItems = items;
 
-                if (businessItem.ShowDialog() != BusinessItem.BW2DialogResult.dlgOK)
+                if (businessItem.ShowDialog() != BusinessItem.BW2DialogResult.OK)
                 {
                     return result;
                 }

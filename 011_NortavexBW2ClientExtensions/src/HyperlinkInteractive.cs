@@ -107,7 +107,7 @@ namespace Nortavex.BW2Client.Extensions
                     businessItem.Properties["Runtime_ExistingAnchors"].Value = anchors[0].CurrentCaption;
                 }
 
-                if (businessItem.ShowDialog() != BusinessItem.BW2DialogResult.dlgOK)
+                if (businessItem.ShowDialog() != BusinessItem.BW2DialogResult.OK)
                 {
                     return result;
                 }
@@ -217,7 +217,7 @@ namespace Nortavex.BW2Client.Extensions
                 }
                 
 
-                if (businessItem.ShowDialog() != BusinessItem.BW2DialogResult.dlgOK)
+                if (businessItem.ShowDialog() != BusinessItem.BW2DialogResult.OK)
                 {
                     return false;
                 }

@@ -109,7 +109,7 @@ namespace Nortavex.BW2Client.Extensions
                 GetMessage(ex),
                 GetTitle(ex),
                 GetStyle(ex),
-                MessageBoxButtonStyle.Standard,
+                MessageBoxButtonStyle.OKOnly,
                 GetReplaceTable(ex),
                 null);
         }
@@ -127,7 +127,7 @@ namespace Nortavex.BW2Client.Extensions
                 GetMessage(ex),
                 GetTitle(ex),
                 GetStyle(ex),
-                MessageBoxButtonStyle.Standard,
+                MessageBoxButtonStyle.OKOnly,
                 GetReplaceTable(ex),
                 null);
         }
@@ -145,7 +145,7 @@ namespace Nortavex.BW2Client.Extensions
                 GetMessage(ex),
                 GetTitle(ex),
                 GetStyle(ex),
-                MessageBoxButtonStyle.Standard,
+                MessageBoxButtonStyle.OKOnly,
                 GetReplaceTable(ex),
                 null);
         }
@@ -165,7 +165,7 @@ namespace Nortavex.BW2Client.Extensions
                         GetMessage(ex),
                         GetTitle(ex),
                         GetStyle(ex),
-                        MessageBoxButtonStyle.Standard,
+                        MessageBoxButtonStyle.OKOnly,
                         GetReplaceTable(ex),
                         null);
 
@@ -197,7 +197,7 @@ namespace Nortavex.BW2Client.Extensions
                 info.Message,
                 info.Title,
                 info.IsExclamation ? MessageBoxStyle.Exclamation : MessageBoxStyle.Information,
-                MessageBoxButtonStyle.Standard,
+                MessageBoxButtonStyle.OKOnly,
                 info.ReplaceTable,
                 null);
         }
@@ -217,7 +217,7 @@ namespace Nortavex.BW2Client.Extensions
                 info.Message,
                 info.Title,
                 info.IsExclamation ? MessageBoxStyle.Exclamation : MessageBoxStyle.Question,
-                MessageBoxButtonStyle.YesCancel,
+                MessageBoxButtonStyle.YesNo,
                 info.ReplaceTable,
                 info.ButtonCaptions) == MessageBoxButton.Yes ? YesNoResult.Yes : YesNoResult.No;
         }
@@ -257,7 +257,7 @@ namespace Nortavex.BW2Client.Extensions
             // picks the same answer a non-interactive run would return.
             MessageBoxButtonStyle buttonStyle = info.Default == OkCancelResult.Cancel
                 ? MessageBoxButtonStyle.OkCancel_DefaultCancel
-                : MessageBoxButtonStyle.OkCancel_DefaultOk;
+                : MessageBoxButtonStyle.OKCancel;
 
             return ShowMessageBox(
                 info.Message,
@@ -265,7 +265,7 @@ namespace Nortavex.BW2Client.Extensions
                 info.IsExclamation ? MessageBoxStyle.Exclamation : MessageBoxStyle.Question,
                 buttonStyle,
                 info.ReplaceTable,
-                info.ButtonCaptions) == MessageBoxButton.Ok ? OkCancelResult.Ok : OkCancelResult.Cancel;
+                info.ButtonCaptions) == MessageBoxButton.OK ? OkCancelResult.Ok : OkCancelResult.Cancel;
         }
 
         /// <summary>
@@ -283,17 +283,17 @@ namespace Nortavex.BW2Client.Extensions
                 info.Message,
                 info.Title,
                 info.IsExclamation ? MessageBoxStyle.Exclamation : MessageBoxStyle.Question,
-                MessageBoxButtonStyle.YesNoCancelAll_DefaultCancel,
+                MessageBoxButtonStyle.YesNoCancelYesToAllNoToAll,
                 info.ReplaceTable,
                 null))
             {
                 case MessageBoxButton.Yes:
                     return new AskForManyResult<YesNoCancelResult>(false, YesNoCancelResult.Yes);
-                case MessageBoxButton.YesAll:
+                case MessageBoxButton.YesToAll:
                     return new AskForManyResult<YesNoCancelResult>(true, YesNoCancelResult.Yes);
                 case MessageBoxButton.No:
                     return new AskForManyResult<YesNoCancelResult>(false, YesNoCancelResult.No);
-                case MessageBoxButton.NoAll:
+                case MessageBoxButton.NoToAll:
                     return new AskForManyResult<YesNoCancelResult>(true, YesNoCancelResult.No);
                 default:
                     return new AskForManyResult<YesNoCancelResult>(true, YesNoCancelResult.Cancel);
@@ -343,7 +343,7 @@ namespace Nortavex.BW2Client.Extensions
                 return true;
             }
 
-            MessageBoxButton result = MessageBoxButton.Ok;
+            MessageBoxButton result = MessageBoxButton.OK;
             // On Cancel, the browse result is ignored and the ref value is left as it was.
             long itemId = Item.Browse(boGuid, selectedItemId, validationRuleSQL ?? string.Empty, string.Empty, ref result);
             bool isOk = result != MessageBoxButton.Cancel;
@@ -367,7 +367,7 @@ namespace Nortavex.BW2Client.Extensions
                 return false;
             }
 
-            MessageBoxButton result = MessageBoxButton.Ok;
+            MessageBoxButton result = MessageBoxButton.OK;
             itemId = Item.Browse(boGuid, searchText, validationRuleSQL ?? string.Empty, string.Empty, ref result);
             return result != MessageBoxButton.Cancel;
         }
@@ -383,7 +383,7 @@ namespace Nortavex.BW2Client.Extensions
                 return selectedItemIds;
             }
 
-            MessageBoxButton msgRes = MessageBoxButton.Ok;
+            MessageBoxButton msgRes = MessageBoxButton.OK;
             return Item.BrowseMultiSelect(boGuid, restrictionSQL ?? string.Empty, string.Empty, ref msgRes, selectedItemIds);
         }
 
@@ -400,7 +400,7 @@ namespace Nortavex.BW2Client.Extensions
             IDictionary replaceTable,
             IEnumerable<string> buttonCaptions)
         {
-            MessageBoxButton result = MessageBoxButton.Ok;
+            MessageBoxButton result = MessageBoxButton.OK;
             message = GetCaptionByKey(message);
             // "Prime" is the fallback title from GetTitle. It is replaced by the open item's
             // current caption when there is one, and otherwise treated as a caption key.
@@ -428,7 +428,7 @@ namespace Nortavex.BW2Client.Extensions
                 result = OblaTec.BW2Browser.Application.MsgBox(Item == null || Item.IsClosed ? Portal.Application.StartItem : Item, message, title, style, buttonStyle, replaceTable, buttonCaptionKeys);
             });
 
-            Portal.Application.Invoke(action);
+            Portal.Application.Invoke(action, null);
             return result;
         }
 

@@ -94,7 +94,7 @@ namespace Nortavex.BW2Client.Extensions
                         {
                             foreach(var updateItem in updateItems)
                             {
-                                BusinessItem bItem = treeGrid.Container.BusinessItem.OpenItem(updateItem.Key, BusinessItem.OpenStyle.Edit);
+                                BusinessItem bItem = treeGrid.Container.BusinessItem.OpenItem(updateItem.Key, BusinessItem.OpenStyle.OpenForWrite);
                                 try
                                 {
                                     bItem.Properties[info.PropertyName].Value = updateItem.Value;
@@ -175,7 +175,7 @@ namespace Nortavex.BW2Client.Extensions
                         dbScript.AddCommitAllTransactionsOnExecute();
                         foreach (var updateItem in updateItems)
                         {
-                            BusinessItem bItem = treeGrid.Container.BusinessItem.OpenItem(updateItem.Key, BusinessItem.OpenStyle.Edit);
+                            BusinessItem bItem = treeGrid.Container.BusinessItem.OpenItem(updateItem.Key, BusinessItem.OpenStyle.OpenForWrite);
                             try
                             {
                                 bItem.Properties[propertyName].Value = updateItem.Value;
@@ -220,8 +220,8 @@ namespace Nortavex.BW2Client.Extensions
                 {
                     dbScript.AddBeginTransaction();
                     dbScript.AddCommitAllTransactionsOnExecute();
-                    BusinessItem bItemSource = treeGrid.Container.BusinessItem.OpenItem(selectedItemId, BusinessItem.OpenStyle.Edit);
-                    BusinessItem bItemTarget = treeGrid.Container.BusinessItem.OpenItem(updateItemId, BusinessItem.OpenStyle.Edit);
+                    BusinessItem bItemSource = treeGrid.Container.BusinessItem.OpenItem(selectedItemId, BusinessItem.OpenStyle.OpenForWrite);
+                    BusinessItem bItemTarget = treeGrid.Container.BusinessItem.OpenItem(updateItemId, BusinessItem.OpenStyle.OpenForWrite);
                     try
                     {
                         // Both saves go into the same script so the swap is committed together or

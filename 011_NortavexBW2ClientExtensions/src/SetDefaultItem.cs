@@ -69,7 +69,7 @@ namespace Nortavex.BW2Client.Extensions
                         BusinessItem bItem = treeGrid.Container.BusinessItem.OpenItem(
                             updateItem.Id, 
                             updateItem.BOId,
-                            BusinessItem.OpenStyle.Edit);
+                            BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             bItem.Properties[info.PropertyName].Value = updateItem.Id == treeGrid.SelectedItemID;

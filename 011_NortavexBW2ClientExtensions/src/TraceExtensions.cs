@@ -8,7 +8,7 @@ namespace Nortavex.BW2Client.Extensions
 {
     public static class TraceExtensions
     {
-        public static void ExecuteWithTrace(this TraceSource source, Action action, string actionName)
+        public static void ExecuteWithTrace(this TraceSource source, Action action, string actionName = null)
         {
             try
             {
@@ -20,7 +20,7 @@ namespace Nortavex.BW2Client.Extensions
             }
         }
 
-        public static async Task ExecuteWithTraceAsync(this TraceSource source, Func<Task> action, string actionName)
+        public static async Task ExecuteWithTraceAsync(this TraceSource source, Func<Task> action, string actionName = null)
         {
             try
             {

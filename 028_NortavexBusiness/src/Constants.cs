@@ -73,7 +73,7 @@ namespace Nortavex.Business
                 // Returns a deferred LINQ query. Each enumeration reads the current group
                 // configuration again, so results can differ between enumerations if the
                 // configuration changes. Materialise the result to get a stable snapshot.
-                get { return Portal.CurrentInstance.ConfigurationInfo.BusinessObjectGroupInfos[Id].Members.Select(x => x.ID); }
+                get { return Portal.CurrentInstance.ConfigurationInfo.BusinessObjectGroupInfos[Id].Members().Select(x => x.ID); }
             }
             /// <summary>
             /// Returns whether the member with the given id belongs to this BusinessObjectGroup.
@@ -84,7 +84,7 @@ namespace Nortavex.Business
             {
                 // Matches by database id. Reading Id here resolves the group's own GUID on first
                 // use.
-                return Portal.CurrentInstance.ConfigurationInfo.BusinessObjectGroupInfos[Id].Members.Any(x => x.ID == id);
+                return Portal.CurrentInstance.ConfigurationInfo.BusinessObjectGroupInfos[Id].Members().Any(x => x.ID == id);
             }
             /// <summary>
             /// Returns whether the member with the given guid belongs to this BusinessObjectGroup.
@@ -95,7 +95,7 @@ namespace Nortavex.Business
             {
                 // GUID text is compared ignoring case, so upper- and lower-case spellings of the
                 // same GUID match. Surrounding braces or whitespace are not stripped.
-                return Portal.CurrentInstance.ConfigurationInfo.BusinessObjectGroupInfos[Id].Members.Any(x => System.String.Equals(x.GUID, guid, System.StringComparison.InvariantCultureIgnoreCase));
+                return Portal.CurrentInstance.ConfigurationInfo.BusinessObjectGroupInfos[Id].Members().Any(x => System.String.Equals(x.GUID, guid, System.StringComparison.InvariantCultureIgnoreCase));
             }
         }
 
@@ -127,8 +127,8 @@ namespace Nortavex.Business
             /// </summary>
             public string Value
             {
-                get { return Portal.CurrentInstance.RegistryEntry[Guid]; }
-                set { Portal.CurrentInstance.RegistryEntry[Guid] = value; }
+                get { return Portal.CurrentInstance.get_RegistryEntry(Guid); }
+                set { Portal.CurrentInstance.set_RegistryEntry(Guid, value); }
             }
         }
 
@@ -150,7 +150,7 @@ namespace Nortavex.Business
                     // 0 is the result when the entry is null or empty, so callers cannot tell an
                     // unset entry from an explicit 0.
                     int result = 0;
-                    var strResult = Portal.CurrentInstance.RegistryEntry[Guid];
+                    var strResult = Portal.CurrentInstance.get_RegistryEntry(Guid);
                     if (!System.String.IsNullOrEmpty(strResult))
                     {
                         try
@@ -204,7 +204,7 @@ namespace Nortavex.Business
                     // DateTime.MinValue marks an unset entry, so date comparisons against an unset
                     // setting treat it as earlier than any real date.
                     System.DateTime result = System.DateTime.MinValue;
-                    var strResult = Portal.CurrentInstance.RegistryEntry[Guid];
+                    var strResult = Portal.CurrentInstance.get_RegistryEntry(Guid);
                     if (!System.String.IsNullOrEmpty(strResult))
                     {
                         try
@@ -240,7 +240,7 @@ namespace Nortavex.Business
             /// </summary>
             public string ValueGuid
             {
-                get { return Portal.CurrentInstance.RegistryEntry[Guid]; }
+                get { return Portal.CurrentInstance.get_RegistryEntry(Guid); }
             }
 
             /// <summary>
@@ -1159,6 +1159,17 @@ namespace Nortavex.Business
         /// </summary>
         public static class CustomerServices
         {
+            /// <summary>
+            /// Property names of customer service objects, as the tables name their columns.
+            /// </summary>
+            public static class Fields
+            {
+                public static class MaintenanceObjectSalesItem
+                {
+                    public const string MaintenanceObject_ID = "MaintenanceObjectSalesItem_MaintenanceObject_ID";
+                    public const string SalesDocumentItem_ID = "MaintenanceObjectSalesItem_SalesDocumentItem_ID";
+                }
+            }
             public static class Objects
             {
                 public static readonly Nortavex.Business.Constants.Info MeansOfPayment = new Nortavex.Business.Constants.Info("2e0f9d23-b116-4919-a189-f6310e53221c");
@@ -1311,6 +1322,8 @@ namespace Nortavex.Business
         {
             public static class Objects
             {
+                // GUID as DocumentBase creates a document version with it.
+                public static readonly Nortavex.Business.Constants.Info DocumentVersion = new Nortavex.Business.Constants.Info("2de89eb1-afb7-404f-86ff-4ca32d5890e9");
                 public static readonly Nortavex.Business.Constants.Info Document = new Nortavex.Business.Constants.Info("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8");
                 public static readonly Nortavex.Business.Constants.Info DocumentLink = new Nortavex.Business.Constants.Info("f5ce0de0-7980-4e72-9316-c838aae2f5a0");
                 public static readonly Nortavex.Business.Constants.Info DocumentAttachmentLink = new Nortavex.Business.Constants.Info("53bf03eb-dd5b-4550-8297-8f9531c3a280");
@@ -1797,6 +1810,14 @@ namespace Nortavex.Business
             {
                 public static readonly Nortavex.Business.Constants.BusinessObjectGroupInfo Reports = new Nortavex.Business.Constants.BusinessObjectGroupInfo("98488c01-b412-4828-8f12-cf2761f35bd7");
             }
+        }
+
+        /// <summary>
+        /// Property names of the postal code lookup: its language.
+        /// </summary>
+        public static class Language
+        {
+            public const string Lookup_Language_Dimension_ID = "Lookup_Language_Dimension_ID";
         }
     }
 }

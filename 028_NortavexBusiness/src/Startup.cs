@@ -1,11 +1,9 @@
 using System;
-using OblaTec.BW2Browser.Tools.ProgressUI;
 using Nortavex.Business.Location;
 using Nortavex.Business.Finance.VatDeclaration;
 using Nortavex.Business.Finance.Processing.BuilderFactories;
 using Nortavex.Business.Finance.Processing;
 using Nortavex.Business.CRM.Documents;
-using Nortavex.Controls;
 using Nortavex.Business.License;
 using Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation;
 using OblaTec.BW2Browser.Tools;

@@ -11,6 +11,7 @@ namespace Nortavex.PrimeUpdate
 	using Nortavex.Mobile.Services;
 	using Nortavex.Utils;
 	using Nortavex.WS.Entities;
+	using Task = System.Threading.Tasks.Task;
 
 	class PortalConfigurationProvider : IPortalConfigurationProvider
 	{

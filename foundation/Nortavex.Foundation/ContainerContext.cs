@@ -27,5 +27,11 @@ namespace Nortavex
             ContainerFactory.ApplyPendingRegistrations();
             return this.context.IsRegistered<T>();
         }
+
+        public bool IsRegistered<T>(string name)
+        {
+            ContainerFactory.ApplyPendingRegistrations();
+            return this.context.IsRegisteredWithName<T>(name);
+        }
     }
 }

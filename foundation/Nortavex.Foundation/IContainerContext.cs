@@ -16,5 +16,10 @@ namespace Nortavex
         /// True when some registration serves <typeparamref name="T"/>.
         /// </summary>
         bool IsRegistered<T>();
+
+        /// <summary>
+        /// True when a registration made under <paramref name="name"/> serves <typeparamref name="T"/>.
+        /// </summary>
+        bool IsRegistered<T>(string name);
     }
 }

@@ -42,6 +42,16 @@ namespace Nortavex
         public LocalizableMessage LocalizableMessage { get; }
 
         /// <summary>
+        /// The title shown with the message; empty by default.
+        /// </summary>
+        public virtual string Title => string.Empty;
+
+        /// <summary>
+        /// True where the message is shown as an exclamation rather than an error.
+        /// </summary>
+        public virtual bool IsExclamation => false;
+
+        /// <summary>
         /// The untranslated text with the values filled in so far.
         /// </summary>
         public override string Message => this.LocalizableMessage.ToString();

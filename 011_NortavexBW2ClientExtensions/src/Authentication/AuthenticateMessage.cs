@@ -15,7 +15,7 @@ namespace Nortavex.BW2Client.Extensions.Authentication
         private readonly string passwordHash;
         private const int timeout = 10000;
 
-        public AuthenticateMessage(Portal portal, string userName, string passwordHash) : base(MessageID.Riga_Authenticate, portal)
+        public AuthenticateMessage(Portal portal, string userName, string passwordHash) : base(MessageID.AuthenticateMessageID, portal)
         {
             this.userName = userName;
             this.passwordHash = passwordHash;

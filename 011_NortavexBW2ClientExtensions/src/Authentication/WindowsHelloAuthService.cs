@@ -137,7 +137,7 @@ namespace Nortavex.BW2Client.Extensions.Authentication
         /// <summary>
         /// Returns null when this user has no passkey row on this computer.
         /// </summary>
-        public (DateTime creationDate, DateTime lastUsedDate)? GetCreationAndLastUsedDates(long userId)
+        public (DateTime, DateTime)? GetCreationAndLastUsedDates(long userId)
         {
             var windowsHelloCredentialTable = portal.GetTableNoCacheUpdate($"SELECT UserPasskey_RegistrationDate, UserPasskey_LastLoginDate FROM tbw2UserPasskeys WHERE UserPasskey_User_ID = {userId} AND UserPasskey_ComputerName = {BW2GlobalModule.CDBStr(Environment.MachineName)}");
 

@@ -14,7 +14,7 @@ namespace Nortavex.BW2Client.Extensions.Authentication
         private readonly string computerName;
         public string Challenge { get; set; }
 
-        public WindowsHelloAuthenticationMessage(Portal portal, string userName, string computerName) : base(MessageID.Riga_WindowsHelloAuthentication, portal)
+        public WindowsHelloAuthenticationMessage(Portal portal, string userName, string computerName) : base(MessageID.ReguestChallenge, portal)
         {
             this.userName = userName;
             this.computerName = computerName;

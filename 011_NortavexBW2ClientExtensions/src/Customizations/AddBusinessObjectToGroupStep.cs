@@ -39,7 +39,7 @@ public class AddBusinessObjectToGroupStep : IBusinessObjectCustomizationStep, IC
 	{
 		// Indexes the group without an Exists check, so it throws if the group id is gone; call
 		// after CanApply.
-		return ((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Members.Any((BusinessObjectInfo x) => x.ID == Id);
+		return ((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Members().Any((BusinessObjectInfo x) => x.ID == Id);
 	}
 
 	public override string ToString()

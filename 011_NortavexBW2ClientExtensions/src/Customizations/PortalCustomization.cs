@@ -5,6 +5,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.SystemSolution;
+using Portal = OblaTec.BW2Browser.Portal;
 
 namespace Nortavex.BW2Client.Extensions.Customizations
 {
@@ -96,7 +97,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations
             // reported as Success without rechecking.
             var stepsToVerify = new List<IBusinessObjectCustomizationStep>();
             var bo = portal.OpenTypedItem<BusinessObjectBase>(boid, portal.GetItemIDbyGUID(BusinessObjectGuid),
-                BusinessItem.OpenStyle.AddModify);
+                BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 foreach (var step in steps)
@@ -157,14 +158,14 @@ namespace Nortavex.BW2Client.Extensions.Customizations
             // Reopens read-only after saving so verification sees the stored state, not the
             // in-memory edits.
             var bo = portal.OpenTypedItem<BusinessObjectBase>(boid, portal.GetItemIDbyGUID(BusinessObjectGuid),
-                BusinessItem.OpenStyle.Read);
+                BusinessItem.OpenStyle.OpenReadOnly);
             try
             {
                 foreach (var step in steps)
                 {
                     if (step.IsApplied(bo))
                     {
-                        results.Add(new ApplyCustomizationResult(ApplyCustomizationStatus.Verified,
+                        results.Add(new ApplyCustomizationResult(ApplyCustomizationStatus.Success,
                             FormatStep(step)));
                     }
                     else
@@ -193,7 +194,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations
             // Builds the item key from the step Id plus the object type the portal reports for
             // that item.
             var uId = new Nortavex.ObjectModel.ItemUniqueId(step.Id, portal.GetItemBOID(step.Id));
-            var businessItem = portal.OpenItem(uId, BusinessItem.OpenStyle.AddModify);
+            var businessItem = portal.OpenItem(uId, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 progressChange?.Invoke(new ProgressEventArgs(0, FormatStep(step)));
@@ -226,12 +227,12 @@ namespace Nortavex.BW2Client.Extensions.Customizations
         private ApplyCustomizationResult CheckStepIsApplied(Nortavex.ObjectModel.ItemUniqueId uId,
             IBusinessItemCustomizationStep step)
         {
-            var businessItem = portal.OpenItem(uId, BusinessItem.OpenStyle.Read);
+            var businessItem = portal.OpenItem(uId, BusinessItem.OpenStyle.OpenReadOnly);
             try
             {
                 if (step.IsApplied(businessItem))
                 {
-                    return new ApplyCustomizationResult(ApplyCustomizationStatus.Verified, FormatStep(step));
+                    return new ApplyCustomizationResult(ApplyCustomizationStatus.Success, FormatStep(step));
                 }
 
                 return new ApplyCustomizationResult(ApplyCustomizationStatus.Failed,

@@ -40,7 +40,7 @@ public class RemoveBusinessObjectFromGroupStep : IBusinessObjectCustomizationSte
 	{
 		// Indexes the group without an Exists check, so it throws if the group id is gone; call
 		// after CanApply.
-		return ((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Members.All((OblaTec.BW2Browser.Infos.BusinessObjectInfo x) => x.ID != Id);
+		return ((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Members().All((OblaTec.BW2Browser.Infos.BusinessObjectInfo x) => x.ID != Id);
 	}
 
 	public override string ToString()

@@ -61,7 +61,7 @@ namespace Nortavex.BW2Client.Extensions.Grid
             {
                 if (portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(itemTypeGuid))
                 {
-                    foreach (var item in portal.ConfigurationInfo.BusinessObjectGroupInfos[itemTypeGuid].Members)
+                    foreach (var item in portal.ConfigurationInfo.BusinessObjectGroupInfos[itemTypeGuid].Members())
                     {
                         itemBoids.Add(item.ID);
                     }

@@ -27,7 +27,7 @@ namespace Nortavex.BW2Client.Extensions.ImportSolution
                 var boGuid = reader.ReadString();
                 if (!script.Portal.ConfigurationInfo.BusinessObjectInfos.Exists(boGuid))
                 {
-                    script.Portal.Trace.Log("Skipping unknown BusinessObject data import BOGUID=" + boGuid);
+                    script.Portal.Trace.Log("Skipping unknown BusinessObject data import BOGUID=" + boGuid, null);
                     // Unknown objects are skipped, but their data must still be read past.
                     script.Portal.ImportTableSkip(reader);
                     continue;

@@ -45,8 +45,8 @@ namespace Nortavex.BW2Client.Extensions.ImportSolution
                 AllowCreateCondition = (i[FieldNameForAllowCreateCondition] ?? string.Empty).ToString(),
                 AllowRead = Convert.ToBoolean(i[FieldNameForAllowRead]),
                 AllowReadCondition = (i[FieldNameForAllowReadCondition] ?? string.Empty).ToString(),
-                AllowExport = source.Columns.Exists(FieldNameForAllowExport) ? Convert.ToBoolean(i[FieldNameForAllowExport]) : false,
-                AllowExportCondition = source.Columns.Exists(FieldNameForAllowExportCondition) ? (i[FieldNameForAllowExportCondition] ?? string.Empty).ToString() : string.Empty,
+                AllowExport = source.Columns[FieldNameForAllowExport] ? Convert.ToBoolean(i[FieldNameForAllowExport]) : false,
+                AllowExportCondition = source.Columns[FieldNameForAllowExportCondition] ? (i[FieldNameForAllowExportCondition] ?? string.Empty).ToString() : string.Empty,
                 AllowEdit = Convert.ToBoolean(i[FieldNameForAllowEdit]),
                 AllowEditCondition = (i[FieldNameForAllowEditCondition] ?? string.Empty).ToString(),
                 AllowDelete = Convert.ToBoolean(i[FieldNameForAllowDelete]),
@@ -54,7 +54,7 @@ namespace Nortavex.BW2Client.Extensions.ImportSolution
             }).ToList();
             // The SQL reads this XML through the path ArrayOfRoleSecurityData/RoleSecurityData, so
             // renaming the data type or its properties breaks the import.
-            var source2 = XMLHelper.Serialize(data, true);
+            var source2 = XmlSerializationExtensions.Serialize(data, true);
 
             // Order matters: the first merge only adds tbw2Items rows for pairs that have no
             // settings row yet, and its output appends them to #TargetTable so the update step

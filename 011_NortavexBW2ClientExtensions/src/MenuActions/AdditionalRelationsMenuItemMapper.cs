@@ -30,13 +30,13 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
         // parent menu item does NOT contain 'RibbonProperties'
         private string GetChildPath(MapMenuItemContext context, MenuItem menuItem)
         {
-            if (menuItem.CustomData["RibbonProperties"] is string value && !value.IsEmpty())
+            if (menuItem["RibbonProperties"] is string value && !value.IsEmpty())
             {
                 return GetGroup(context, menuItem).URI;
             }
             // This writes into the menu item's CustomData, so later mappings of the same item
             // reuse the relations page and additionalRelations group.
-            menuItem.CustomData["RibbonProperties"] =
+            menuItem["RibbonProperties"] =
                 $"page=relations;pageText={Portal.Translation.GetTranslationText("relations")};" +
                 $"group=additionalRelations;groupText={Portal.Translation.GetTranslationText("additionalRelations")}";
             return GetGroup(context, menuItem).URI;

@@ -16,7 +16,7 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
         {
             // This overwrites any existing RibbonProperties, so both delete keys land in one
             // Delete group.
-            menuItem.CustomData["RibbonProperties"] = "minimize=0;reduce=0;group=Delete;groupText=Delete";
+            menuItem["RibbonProperties"] = "minimize=0;reduce=0;group=Delete;groupText=Delete";
             CheckBarButtonItem(context, menuItem, path);
         }
     }

@@ -17,7 +17,7 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
             // A plain menu item is placed as one button in the New group, with no path.
             if (!(menuItem is DropDownButtonMenuItem dropDownItem))
             {
-                menuItem.CustomData["RibbonProperties"] = "minimize=0;reduce=0;group=New;groupText=New";
+                menuItem["RibbonProperties"] = "minimize=0;reduce=0;group=New;groupText=New";
                 CheckBarButtonItem(context, menuItem);
                 return;
             }
@@ -25,7 +25,7 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
             {
                 // Children leave out "reduce", so their group keeps AllowReduce null unless
                 // another item creates the group first.
-                childItem.CustomData["RibbonProperties"] = "minimize=0;group=New;groupText=New";
+                childItem["RibbonProperties"] = "minimize=0;group=New;groupText=New";
                 // Passing the drop-down makes a click select this child on the live drop-down and
                 // then click the drop-down.
                 CheckBarButtonItem(context,childItem, dropDownItem: dropDownItem);

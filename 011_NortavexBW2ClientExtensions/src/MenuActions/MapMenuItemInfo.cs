@@ -23,7 +23,7 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
             // the "main" page captioned "Home".
             PageName = "main";  // default
             PageText = "Home";
-            var info = menuItem.CustomData["RibbonProperties"] as string;
+            var info = menuItem["RibbonProperties"] as string;
             // An absent entry gives null here, so the emptiness check covers both a missing key
             // and an empty string.
             if (info.IsEmpty()) return;

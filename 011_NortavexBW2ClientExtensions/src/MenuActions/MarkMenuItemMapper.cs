@@ -16,7 +16,7 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
         {
             // This overwrites any RibbonProperties already on the item, so read and unread always
             // share the ReadUnread group.
-            menuItem.CustomData["RibbonProperties"] = "minimize=0;reduce=0;group=ReadUnread;groupText=GridEnableMarkAsReadUnread";
+            menuItem["RibbonProperties"] = "minimize=0;reduce=0;group=ReadUnread;groupText=GridEnableMarkAsReadUnread";
             CheckBarButtonItem(context, menuItem, path);
         }
     }

@@ -40,7 +40,7 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
         {
             // Gives no group key, so GetGroup falls back to the item's FullKey and caption as the
             // group name and text.
-            menuItem.CustomData["RibbonProperties"] = $"minimize=0;page=relations;pageText={Portal.Translation.GetTranslationText("relations")}";
+            menuItem["RibbonProperties"] = $"minimize=0;page=relations;pageText={Portal.Translation.GetTranslationText("relations")}";
             return GetGroup(context, menuItem).URI;
         }
     }

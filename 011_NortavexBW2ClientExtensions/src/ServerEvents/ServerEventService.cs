@@ -29,10 +29,10 @@ internal class ServerEventService : IServerEventService
 
 		switch (context.Target)
 		{
-			case ServerEventContext.TargetType.ClientEvent:
+			case ServerEventContext.TargetType.OnlyServer:
 				PostServerEvent(context, info, clearSessionIdValue);
 				break;
-			case ServerEventContext.TargetType.Undefined:
+			case ServerEventContext.TargetType.OnlyClient:
 				if (onlyClientSubscribers)
 				{
 					PostClientEvent(context, info);

@@ -8,7 +8,6 @@ using System.Text.RegularExpressions;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
-using OblaTec.BW2Utilities.Datatables;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
 
@@ -229,7 +228,7 @@ public class BusinessItemTextService : IBusinessItemTextService
 			{
 				for (int i = 0; i < table3.Columns.Count; i++)
 				{
-					format = format.Replace("[{" + table3.Columns[i].Name.ToLower(System.Globalization.CultureInfo.InvariantCulture) + "}]", table3.GetValueAsString(0, i), StringComparison.InvariantCultureIgnoreCase);
+					format = format.Replace("[{" + table3.Columns.get_Column(i).Name.ToLower(System.Globalization.CultureInfo.InvariantCulture) + "}]", table3.GetValueAsString(0, i), StringComparison.InvariantCultureIgnoreCase);
 				}
 			}
 		}

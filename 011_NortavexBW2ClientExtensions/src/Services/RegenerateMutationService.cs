@@ -148,7 +148,7 @@ WHERE Item_BOID NOT IN (SELECT Stream_ID FROM tbw2Streams)");
                     break;
                 }
 
-                if (info.TrackMutations >= TrackMutationsValues.create)
+                if (info.TrackMutations >= OblaTec.BW2Global.TrackMutationType.LastMutationOnly)
                 {
                     if (!string.IsNullOrWhiteSpace(info.CachedProperties))
                     {
@@ -197,7 +197,7 @@ GROUP BY Item_BOID
                             DatabaseTableInfo tableInfo = portal.ConfigurationInfo.GetTableInfo(tableName);
                             // Tables with no BOID column, or whose configured column is missing
                             // from the database, are skipped so the script does not fail on them.
-                            if (!string.IsNullOrEmpty(tableInfo.BOIDColumn) && portal.ConfigurationInfo.get_DBColumnExists(tableName, tableInfo.BOIDColumn))
+                            if (!string.IsNullOrEmpty(tableInfo.BOIDColumn) && portal.ConfigurationInfo[tableName, tableInfo.BOIDColumn])
                             {
                                 dbs.AddSQL($"DELETE FROM {tableName} WHERE {tableInfo.BOIDColumn} = {boid}");
                             }

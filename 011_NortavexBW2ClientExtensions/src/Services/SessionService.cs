@@ -3,7 +3,6 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
-using OblaTec.BW2Utilities.Datatables;
 
 namespace Nortavex.BW2Client.Extensions.Services;
 
@@ -30,7 +29,7 @@ public class SessionService : ISessionService
 		dBScript.AddCommitAllTransactionsOnExecute();
 		long iDbyGUID = portal.GetItemIDbyGUID(portal.GUID);
 		ServerEventContext targetContext = new ServerEventContext(dBScript);
-		ServerEventInfo e = new ServerEventInfo(ServerEventEnum.NotifyUserOfCommand)
+		ServerEventInfo e = new ServerEventInfo(ServerEventEnum.ShuttingDownEvent_SaveAndClose)
 		{
 			SourceId = iDbyGUID,
 			FilterValue = "Solution upgrade"
@@ -55,7 +54,7 @@ public class SessionService : ISessionService
 		dBScript.AddCommitAllTransactionsOnExecute();
 		long iDbyGUID = portal.GetItemIDbyGUID(portal.GUID);
 		ServerEventContext targetContext = new ServerEventContext(dBScript);
-		ServerEventInfo e = new ServerEventInfo(ServerEventEnum.NotifyUserOfCommand)
+		ServerEventInfo e = new ServerEventInfo(ServerEventEnum.ShuttingDownEvent_SaveAndClose)
 		{
 			SourceId = iDbyGUID,
 			FilterValue = "Terminate user session",

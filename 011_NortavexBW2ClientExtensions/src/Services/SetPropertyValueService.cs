@@ -1,6 +1,6 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.SharedActions;
+using static OblaTec.BW2Browser.BusinessObjects.SharedActions;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Tools;
 using System;
@@ -45,7 +45,8 @@ namespace Nortavex.BW2Client.Extensions.Services
 
             // The menu key holds the property name and may hold a fixed value. Without a value,
             // the user is asked for one later.
-            if (!SetPropertyValueMenuKey.TryParse(actionMenuItem.Key, out SetPropertyValueMenuKey menuKey))
+            SetPropertyValueMenuKey menuKey = default;
+            if (!SetPropertyValueMenuKey.TryParse(actionMenuItem.Key, ref menuKey))
             {
                 throw new ArgumentException("Cannot create " + nameof(SetPropertyValueMenuKey) + " from " + actionMenuItem.Key);
             }
@@ -69,7 +70,7 @@ namespace Nortavex.BW2Client.Extensions.Services
                 // a cancelled prompt, leaves the item unchanged. The flag passed in is the
                 // negation of the "NoRestriction" custom data, which must be a bool or the cast
                 // throws.
-                if (!menuKey.HasValue && !item.TryGetValueForSetPropertyValueAction(menuKey.PropertyName, ref value, !(bool)actionMenuItem.get_CustomData("NoRestriction")))
+                if (!menuKey.HasValue && !item.TryGetValueForSetPropertyValueAction(menuKey.PropertyName, ref value, !(bool)actionMenuItem["NoRestriction"]))
                 {
                     return;
                 }
@@ -88,7 +89,7 @@ namespace Nortavex.BW2Client.Extensions.Services
 
             // Looks up the first related item, not uniqueId. The fallback below covers the case
             // where that lookup returns nothing.
-            var controlledItem = CP.WebInterface.ContainerFactory.GetItem<IControlDataProviderFactory>().GetControlDataProvider(
+            var controlledItem = Nortavex.ContainerFactory.GetItem<IControlDataProviderFactory>().GetControlDataProvider(
                 this.portal.GetItemGUIDbyID(actionMenuItem.ActionCallerInfo.RelatedItemBOIDRange.FirstOrDefault()),
                 actionMenuItem.ActionCallerInfo.RelatedItemIDRange.FirstOrDefault());
 
@@ -103,7 +104,7 @@ namespace Nortavex.BW2Client.Extensions.Services
             BusinessItem item = null;
             try
             {
-                item = portal.OpenItem(uniqueId, BusinessItem.OpenStyle.UpdateInBackground);
+                item = portal.OpenItem(uniqueId, BusinessItem.OpenStyle.OpenForWrite);
                 SetProperty(item);
                 item.SaveAndClose();
             }
@@ -117,7 +118,7 @@ namespace Nortavex.BW2Client.Extensions.Services
         private void ProcessItems(IReadOnlyList<ItemUniqueId> uniqueIds, SetPropertyValueMenuKey menuKey, ActionMenuItem actionMenuItem)
         {
             ItemUniqueId uniqueId = uniqueIds.First();
-            var controller = CP.WebInterface.ContainerFactory.GetItem<IControlDataProviderFactory>().GetControlDataProvider(
+            var controller = Nortavex.ContainerFactory.GetItem<IControlDataProviderFactory>().GetControlDataProvider(
                 this.portal.GetItemGUIDbyID(uniqueId.Boid),
                 uniqueId.Id);
             // The value is taken once from the first item and then used for every item in the
@@ -127,7 +128,7 @@ namespace Nortavex.BW2Client.Extensions.Services
             {
                 if (controller != null)
                 {
-                    if (!controller.TryGetValueForSetPropertyValueAction(menuKey.PropertyName, ref value, !(bool)actionMenuItem.get_CustomData("NoRestriction")))
+                    if (!controller.TryGetValueForSetPropertyValueAction(menuKey.PropertyName, ref value, !(bool)actionMenuItem["NoRestriction"]))
                     {
                         return;
                     }
@@ -137,8 +138,8 @@ namespace Nortavex.BW2Client.Extensions.Services
                     BusinessItem item = null;
                     try
                     {
-                        item = portal.OpenItem(uniqueIds.First(), BusinessItem.OpenStyle.CacheItem);
-                        if (!item.TryGetValueForSetPropertyValueAction(menuKey.PropertyName, ref value, !(bool)actionMenuItem.get_CustomData("NoRestriction")))
+                        item = portal.OpenItem(uniqueIds.First(), BusinessItem.OpenStyle.OpenReadOnly);
+                        if (!item.TryGetValueForSetPropertyValueAction(menuKey.PropertyName, ref value, !(bool)actionMenuItem["NoRestriction"]))
                         {
                             return;
                         }
@@ -151,11 +152,11 @@ namespace Nortavex.BW2Client.Extensions.Services
             }
 
             BusinessItem owner = actionMenuItem.ActionCallerInfo.GetCallingBusinessItem(true);
-            // The job stays open when there are errors or warnings so the user can see them.
+            // The job stays open when it failed so the user can see the errors.
             owner.ExecuteAsBackgroundProcess<IInteractive>(
                 new BackgroundProcessSettings()
                 {
-                    KeepOpenOptions = BackgroundProcessKeepOpenOptions.OnError | BackgroundProcessKeepOpenOptions.OnWarning,
+                    KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed,
                     Title = ChangePropertyActionCaptionKey,
                 },
                 (backgroundProcess, interactive) =>
@@ -224,7 +225,7 @@ namespace Nortavex.BW2Client.Extensions.Services
                     BusinessItem item = null;
                     try
                     {
-                        item = portal.OpenItem(uniqueId, BusinessItem.OpenStyle.UpdateInBackground);
+                        item = portal.OpenItem(uniqueId, BusinessItem.OpenStyle.OpenForWrite);
                         item.OnInvokeActionSetPropertyValue(propertyName, value);
 
                         using (var itemDbs = this.portal.CreateDBScript())
@@ -273,7 +274,7 @@ namespace Nortavex.BW2Client.Extensions.Services
             // loop still starts the remaining batches.
             foreach (var uniqueId in batchUniqueIds)
             {
-                var controller = CP.WebInterface.ContainerFactory.GetItem<IControlDataProviderFactory>().GetControlDataProvider(
+                var controller = Nortavex.ContainerFactory.GetItem<IControlDataProviderFactory>().GetControlDataProvider(
                     this.portal.GetItemGUIDbyID(uniqueId.Boid),
                     uniqueId.Id);
                 try
@@ -308,7 +309,7 @@ namespace Nortavex.BW2Client.Extensions.Services
         private void HandleError(ItemUniqueId uniqueId, string propertyName, Exception ex, IBackgroundProcess backgroundProcess, StringBuilder errors)
         {
             backgroundProcess.SetFailed();
-            string itemTitle = businessItemTextService.GetText(uniqueId.Id, ItemCacheFormat.WithTitle);
+            string itemTitle = businessItemTextService.GetText(uniqueId.Id, ItemCacheFormat.Long);
             errors.AppendLine($"Item: " + itemTitle + ", Error: " + ex.Message);
             ts.Error(ex, $"Failed to set property [{propertyName}] for item [{uniqueId}] {itemTitle}");
         }

@@ -106,7 +106,7 @@ WHERE
     ISNULL(SpellCheckerWord_User_ID, {this.portal.User.ID}) = {this.portal.User.ID} AND
     SpellCheckerWord_BOID IN ({this.portal.GetItemIDbyGUID(WordGlobalGUID)}, {this.portal.GetItemIDbyGUID(WordPersonnelGUID)})";
 
-		ITable resultSetTable = await this.portal.GetTableAsync(sqlScript).ConfigureAwait(true);
+		OblaTec.BW2Browser.Tools.Table resultSetTable = await this.portal.GetTableAsync(sqlScript).ConfigureAwait(true);
 		return DataTableProviderHelper.GetTableRows(resultSetTable).Select(r => r["SpellCheckerWord_Word"].ToString()).ToList();
 	}
 

@@ -25,17 +25,17 @@ public class HotFixExportItems : BusinessItem
         base.OnCreate();
         this.Properties.Add(
             PropertyNameForExportItemGuids,
-            BusinessProperty.BusinessPropertyDataTypeEnum.String);
+            BusinessProperty.BusinessPropertyDataTypeEnum.tString);
         this.Properties.Add(
             PropertyNameForExportDirectoryPath,
-            BusinessProperty.BusinessPropertyDataTypeEnum.String);
+            BusinessProperty.BusinessPropertyDataTypeEnum.tString);
     }
 
     protected override void OnLayout()
     {
         base.OnLayout();
         // A layout without the button leaves the item without an export action and does not fail.
-        this.exportButton = this.Host.Control(ControlNameForExportButton) as Button;
+        this.exportButton = this.Host[ControlNameForExportButton] as Button;
         if (this.exportButton is null)
         {
             return;

@@ -33,7 +33,7 @@ public class PictureResizingService : IPictureResizingService
         }
 
         // Fit only shrinks: an image already inside the box is returned unchanged, never enlarged.
-        if (mode == PictureResizingMode.Fit && bitmap.Width <= width && bitmap.Height <= height)
+        if (mode == PictureResizingMode.ShrinkToTarget && bitmap.Width <= width && bitmap.Height <= height)
         {
             return bitmap;
         }
@@ -101,7 +101,7 @@ public class PictureResizingService : IPictureResizingService
 
         // RawFormat is read from the source bitmap, so Original keeps the input encoding; any
         // other mode writes PNG.
-        var outputFormat = formatMode == ImageFormatMode.Original
+        var outputFormat = formatMode == ImageFormatMode.KeepOriginalImageFormat
             ? sourceBitmap.RawFormat
             : ImageFormat.Png;
 

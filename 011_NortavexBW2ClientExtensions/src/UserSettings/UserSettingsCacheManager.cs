@@ -28,7 +28,7 @@ namespace Nortavex.BW2Client.Extensions.UserSettings
 			// but only when database settings are in use.
 			if (e.TryGetValueAsInt64("ResetUserSettings", ref userId))
 			{
-				if (userId == portal.User.ID && currentType == UserSettingType.Database)
+				if (userId == portal.User.ID && currentType == UserSettingType.DatabaseUserSettings)
 				{
 					ResetToDefaultSettings();
 				}
@@ -55,15 +55,15 @@ namespace Nortavex.BW2Client.Extensions.UserSettings
 			{
 				switch (type)
 				{
-					case UserSettingType.Database:
+					case UserSettingType.DatabaseUserSettings:
 						currentStorage = new CacheSettingsStorage(new DatabaseSettingsStorage(portal));
 						currentDefaultStorage = new DefaultSettingsStorage(portal);
 						break;
-					case UserSettingType.File:
+					case UserSettingType.LocalUserSettings:
 						currentStorage = new CacheSettingsStorage(new FileSystemSettingsStorage(portal));
 						currentDefaultStorage = new DefaultSettingsStorage(portal);
 						break;
-					case UserSettingType.None:
+					case UserSettingType.DefaultUserSettings:
 						currentStorage = new CacheSettingsStorage(new DefaultSettingsStorage(portal));
 						currentDefaultStorage = null;
 						break;

@@ -300,6 +300,13 @@ Partial Public Class BusinessObjectBase
         Properties.Item("TableContentGroups").Value = m_tbBusinessObjectGroups.GetBytes
     End Sub
 
+    ''' <summary>
+    ''' Removes this business object from the group with the given ID (see the GUID form below).
+    ''' </summary>
+    Public Sub RemoveFromGroup(businessObjectGroupId As Long)
+        RemoveFromGroup(Portal.ConfigurationInfo.BusinessObjectGroupInfos(businessObjectGroupId).GUID)
+    End Sub
+
     Private Sub RemoveFromGroup(businessObjectGroupGuid As String)
         ' The group must exist in the configuration, otherwise ArgumentException is thrown.
         If Not Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(businessObjectGroupGuid) Then

@@ -1206,7 +1206,7 @@ Namespace Controls
             End Get
         End Property
 
-        Public Property RibbonMenuKeys As String
+        Public Property RibbonMenuKeys As String Implements Infos.IUpdatableGridInfo.RibbonMenuKeys
             Get
                 Return m_RibbonMenuKeys
             End Get

@@ -12,6 +12,11 @@ Partial Public Class BusinessObjectGroupInfo
 	' Global things
 	Friend m_FulltextKeywordTables As String = Nothing
 	Friend m_FulltextQueryTemplate As String = Nothing
+	Public ReadOnly Property FulltextQueryTemplate As String
+		Get
+			Return m_FulltextQueryTemplate
+		End Get
+	End Property
 
 	Private Shared boi0 As BusinessObjectInfo() = New BusinessObjectInfo() {}
 

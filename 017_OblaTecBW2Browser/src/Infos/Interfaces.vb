@@ -110,11 +110,13 @@ Namespace Infos
         ''' <summary> SQL - Definitionen und Berechnung von Werten, welche nachträglich in das order by von Werten geschrieben werden. </summary>
         Property SqlOrderBy() As String
 
+        ''' <summary> The keys of the ribbon menus the grid shows. </summary>
+        Property RibbonMenuKeys() As String
+
     End Interface
 
     ''' <summary>
-    ''' Name and DataType are read-only. Only the content type and the autonumber composition can be
-    ''' changed through this interface.
+    ''' Name and DataType are read-only; the other members can be changed through this interface.
     ''' </summary>
     Public Interface IUpdatablePropertyInfo
 
@@ -137,11 +139,11 @@ Namespace Infos
         ''' </summary>
         Property AutoNumberType() As PropertyInfo.AutoNumberType
 
-        ReadOnly Property ValidationRuleSQL() As String
-        ReadOnly Property ValidationRuleRecommendedSQL() As String
+        Property ValidationRuleSQL() As String
+        Property ValidationRuleRecommendedSQL() As String
         Property BrowseGUID() As String
         Property RequiresValue() As Boolean
-        ReadOnly Property AutoNumberKey() As String
+        Property AutoNumberKey() As String
         Property DefaultValue() As String
         Property MinValue() As String
         Property MaxValue() As String

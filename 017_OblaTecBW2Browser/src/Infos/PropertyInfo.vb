@@ -138,16 +138,34 @@ Namespace Infos
             End Get
         End Property
 
-        Public ReadOnly Property ValidationRuleSQL() As String Implements IUpdatablePropertyInfo.ValidationRuleSQL
+        Public ReadOnly Property ValidationRuleSQL() As String
             Get
                 Return Me.m_ValidationRuleSQL
             End Get
         End Property
 
-        Public ReadOnly Property ValidationRuleRecommendedSQL() As String Implements IUpdatablePropertyInfo.ValidationRuleRecommendedSQL
+        Private Property IUpdatablePropertyInfo_ValidationRuleSQL() As String Implements IUpdatablePropertyInfo.ValidationRuleSQL
+            Get
+                Return Me.m_ValidationRuleSQL
+            End Get
+            Set(ByVal Value As String)
+                Me.m_ValidationRuleSQL = Value
+            End Set
+        End Property
+
+        Public ReadOnly Property ValidationRuleRecommendedSQL() As String
             Get
                 Return Me.m_ValidationRuleRecommendedSQL
             End Get
+        End Property
+
+        Private Property IUpdatablePropertyInfo_ValidationRuleRecommendedSQL() As String Implements IUpdatablePropertyInfo.ValidationRuleRecommendedSQL
+            Get
+                Return Me.m_ValidationRuleRecommendedSQL
+            End Get
+            Set(ByVal Value As String)
+                Me.m_ValidationRuleRecommendedSQL = Value
+            End Set
         End Property
 
         Public ReadOnly Property RegularExpression() As String
@@ -292,10 +310,19 @@ Namespace Infos
             End Set
         End Property
 
-        Public ReadOnly Property AutoNumberKey() As String Implements IUpdatablePropertyInfo.AutoNumberKey
+        Public ReadOnly Property AutoNumberKey() As String
             Get
                 Return Me.m_AutoNumberKey
             End Get
+        End Property
+
+        Private Property IUpdatablePropertyInfo_AutoNumberKey() As String Implements IUpdatablePropertyInfo.AutoNumberKey
+            Get
+                Return Me.m_AutoNumberKey
+            End Get
+            Set(ByVal Value As String)
+                Me.m_AutoNumberKey = Value
+            End Set
         End Property
 
         Public Property DefaultValue() As String Implements IUpdatablePropertyInfo.DefaultValue

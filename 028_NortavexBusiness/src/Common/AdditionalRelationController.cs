@@ -175,9 +175,9 @@ namespace Nortavex.Business.Common
         /// </summary>
         private MenuItem GetToolbarItem(TreeGrid tg, string key, string captionKey, string pictureKey)
         {
-            if (tg.MenuItem.KeyExists(key))
+            if (tg.MenuItem.get_KeyExists(key))
             {
-                return tg.MenuItem[key];
+                return tg.MenuItem.get_Item(key);
             }
 
             return tg.MenuItem.Add(key, captionKey, pictureKey, string.Empty);

@@ -66,13 +66,13 @@ namespace Nortavex.Business.Common
         protected bool IsAssignedToUser(ItemEventArgs e)
         {
             long assignedToPersonnelId = 0;
-            if(!e.TryGetValueAsInt64("Activity_AssignedTo_Personnel_ID", out assignedToPersonnelId))
+            if(!e.TryGetValueAsInt64("Activity_AssignedTo_Personnel_ID", ref assignedToPersonnelId))
             {
                 return true;
             }
 
             long originalAssignedToPersonnelId = 0;
-            e.TryGetValueAsInt64("Original_Activity_AssignedTo_Personnel_ID", out originalAssignedToPersonnelId);
+            e.TryGetValueAsInt64("Original_Activity_AssignedTo_Personnel_ID", ref originalAssignedToPersonnelId);
 
             return assignedToPersonnelId == currentUserId || originalAssignedToPersonnelId == currentUserId;
         }
@@ -80,14 +80,14 @@ namespace Nortavex.Business.Common
         protected bool IsPublic(ItemEventArgs e)
         {
             long privatePersonnelId = 0;
-            if (!e.TryGetValueAsInt64("Activity_Private_Dimension_ID", out privatePersonnelId))
+            if (!e.TryGetValueAsInt64("Activity_Private_Dimension_ID", ref privatePersonnelId))
             {
                 return true;
             }
 
             long originalPrivatePersonnelId = 0;
             // This reads the same field as above, so the Original_ value is never consulted here.
-            e.TryGetValueAsInt64("Activity_Private_Dimension_ID", out originalPrivatePersonnelId);
+            e.TryGetValueAsInt64("Activity_Private_Dimension_ID", ref originalPrivatePersonnelId);
 
             return privatePersonnelId == Constants.Common.Dimensions.SecurityPublic.Id
                 || originalPrivatePersonnelId == Constants.Common.Dimensions.SecurityPublic.Id;
@@ -96,13 +96,13 @@ namespace Nortavex.Business.Common
         protected bool IsAssignedFromUser(ItemEventArgs e)
         {
             long assignedFromPersonnelId = 0;
-            if (!e.TryGetValueAsInt64("Activity_AssignedFrom_Personnel_ID", out assignedFromPersonnelId))
+            if (!e.TryGetValueAsInt64("Activity_AssignedFrom_Personnel_ID", ref assignedFromPersonnelId))
             {
                 return true;
             }
 
             long originalAssignedFromPersonnelId = 0;
-            e.TryGetValueAsInt64("Original_Activity_AssignedFrom_Personnel_ID", out originalAssignedFromPersonnelId);
+            e.TryGetValueAsInt64("Original_Activity_AssignedFrom_Personnel_ID", ref originalAssignedFromPersonnelId);
 
             return assignedFromPersonnelId == currentUserId || originalAssignedFromPersonnelId == currentUserId;
         }
@@ -110,13 +110,13 @@ namespace Nortavex.Business.Common
         protected bool IsAssignedToUserTeam(ItemEventArgs e)
         {
             long assignedToTeamId = 0;
-            if (!e.TryGetValueAsInt64("Activity_AssignedTo_Team_ID", out assignedToTeamId))
+            if (!e.TryGetValueAsInt64("Activity_AssignedTo_Team_ID", ref assignedToTeamId))
             {
                 return true;
             }
 
             long originalAssignedToTeamId = 0;
-            e.TryGetValueAsInt64("Original_Activity_AssignedTo_Team_ID", out originalAssignedToTeamId);
+            e.TryGetValueAsInt64("Original_Activity_AssignedTo_Team_ID", ref originalAssignedToTeamId);
 
             return currentUserTeamIds.Contains(assignedToTeamId) || currentUserTeamIds.Contains(originalAssignedToTeamId);
         }
@@ -124,13 +124,13 @@ namespace Nortavex.Business.Common
         protected bool IsAssignedToAnyTeam(ItemEventArgs e)
         {
             long assignedToTeamId = 0;
-            if (!e.TryGetValueAsInt64("Activity_AssignedTo_Team_ID", out assignedToTeamId))
+            if (!e.TryGetValueAsInt64("Activity_AssignedTo_Team_ID", ref assignedToTeamId))
             {
                 return true;
             }
 
             long originalAssignedToTeamId = 0;
-            e.TryGetValueAsInt64("Original_Activity_AssignedTo_Team_ID", out originalAssignedToTeamId);
+            e.TryGetValueAsInt64("Original_Activity_AssignedTo_Team_ID", ref originalAssignedToTeamId);
 
             // Team id 0 means no team.
             return assignedToTeamId != 0 || originalAssignedToTeamId != 0;
@@ -139,13 +139,13 @@ namespace Nortavex.Business.Common
         protected bool HasStatus(ItemEventArgs e, params long[] statusIds)
         {
             long statusId = 0;
-            if (!e.TryGetValueAsInt64("Activity_Status_Dimension_ID", out statusId))
+            if (!e.TryGetValueAsInt64("Activity_Status_Dimension_ID", ref statusId))
             {
                 return true;
             }
 
             long originalStatusId = 0;
-            e.TryGetValueAsInt64("Original_Activity_Status_Dimension_ID", out originalStatusId);
+            e.TryGetValueAsInt64("Original_Activity_Status_Dimension_ID", ref originalStatusId);
 
             return statusIds.Any(x => x == statusId || x == originalStatusId);
         }

@@ -76,7 +76,7 @@ namespace Nortavex.Business.Common
                     // statement exists, so a cube with no create SQL is not marked as refreshed.
                     cmd.AddSQL(
                         "UPDATE tbw2Cubes SET Cube_LastRefreshDate=GETDATE(), Cube_LastRefresh_User_ID=" + portal.User.ID + " WHERE Cube_ID=" + cube.ID);
-                    cmd.Portal.PostServerEvent(cmd, ServerEventEnum.Refresh, cube.ID, cube.BusinessObject.ID);
+                    cmd.Portal.PostServerEvent(cmd, ServerEventEnum.UpdateEvent, cube.ID, cube.BusinessObject.ID);
                 }
 
                 try
@@ -89,7 +89,7 @@ namespace Nortavex.Business.Common
                     // swallowed too, and the notification is still sent afterwards.
                     if (e.InnerException is WebException webException && webException.Status == WebExceptionStatus.Timeout)
                     {
-                        portal.Trace.Log("Building a pivot leads to a timeout error");
+                        portal.Trace.Log("Building a pivot leads to a timeout error", this);
                     }
                 }
             }

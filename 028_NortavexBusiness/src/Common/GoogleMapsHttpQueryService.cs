@@ -4,7 +4,6 @@ using System.Text;
 using System.Web;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Global.Output;
 
 namespace Nortavex.Business.Common
 {

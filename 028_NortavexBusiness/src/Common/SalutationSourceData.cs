@@ -1,4 +1,3 @@
-using OblaTec.BW2Global.Services;
 
 namespace Nortavex.Business.Common
 {

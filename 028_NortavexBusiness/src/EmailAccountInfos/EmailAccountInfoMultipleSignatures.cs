@@ -232,8 +232,8 @@ namespace Nortavex.Business.EmailAccountInfos
         {
             switch (purpose)
             {
-                case EmailPurpose.NewEmail: return OblaTec.BW2Browser.Constants.Activities.Dimensions.EmailSignaturePurposeNewEmail.Id;
-                case EmailPurpose.ForwardAndReply: return OblaTec.BW2Browser.Constants.Activities.Dimensions.EmailSignaturePurposeForwardAndReply.Id;
+                case EmailPurpose.NewEmail: return Constants.Activities.Dimensions.EmailSignaturePurposeNewEmail.Id;
+                case EmailPurpose.ForwardAndReply: return Constants.Activities.Dimensions.EmailSignaturePurposeForwardAndReply.Id;
                 default: return 0;
             }
         }

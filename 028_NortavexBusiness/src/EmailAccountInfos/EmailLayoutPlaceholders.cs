@@ -18,7 +18,7 @@ namespace Nortavex.Business.EmailAccountInfos
         {
             // Built lazily, so the registry value is read only on first use.
             this.LazySalutation = new Lazy<EmailLayoutPlaceholder>(() => new EmailLayoutPlaceholder("<salutation>",
-                OblaTec.BW2Browser.Constants.Activities.Registry.SalutationPlaceholder.Value, FormattedTextConverter.FormattingOptions.AlignCenter, "salutation"));
+                Constants.Activities.Registry.SalutationPlaceholder.Value, FormattedTextConverter.FormattingOptions.AlignCenter, "salutation"));
 
             this.Signature = new EmailLayoutPlaceholder("<signature>", " ", FormattedTextConverter.FormattingOptions.Normal, "signature");
             this.OriginalContent = new EmailLayoutPlaceholder("<original content>", " ", FormattedTextConverter.FormattingOptions.Normal, "originalcontent");

@@ -7,6 +7,11 @@ namespace Nortavex.Business.EmailAccountInfos
         /// </summary>
         NewEmail,
         ForwardAndReply,
-        Readonly
+        Readonly,
+
+        // Names under which callers know the same purposes.
+        New = NewEmail,
+        NewMail = NewEmail,
+        Forward = ForwardAndReply
     }
 }

@@ -1,7 +1,6 @@
 using Nortavex.Controls;
 using System.Collections.Generic;
 using System;
-using OblaTec.BW2Browser.Constants;
 
 namespace Nortavex.Business.EmailAccountInfos
 {

@@ -1,6 +1,5 @@
 using System;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Constants;
 using OblaTec.BW2Browser.Controls;
 
 namespace Nortavex.Business.EmailAccountInfos

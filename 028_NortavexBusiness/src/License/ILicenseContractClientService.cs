@@ -9,8 +9,7 @@ using Nortavex.WS.Entities.Licenses;
 using Nortavex.WS.Services;
 using Nortavex.Diagnostics.Extensions;
 using NortavexDiag = Nortavex.Diagnostics;
-using Nortavex.Configuration;
-using Constants = Nortavex.Core.Constants;
+using Constants = Nortavex.Business.Constants;
 
 namespace Nortavex.Business.License
 {

@@ -116,8 +116,8 @@ namespace Nortavex.Business.License
 					Modules = new List<int>() { },
 					Quantities = new List<LicensePackageQuantityData>()
 					{
-						new LicensePackageQuantityData(Core.LicensePackageQuantityType.ArchiveQuotaMb, 50 * 1024, 2),
-						new LicensePackageQuantityData(Core.LicensePackageQuantityType.DatabaseQuotaMb, 10 * 1024, 1)
+						new LicensePackageQuantityData(LicensePackageQuantityType.ArchiveQuotaMb, 50 * 1024, 2),
+						new LicensePackageQuantityData(LicensePackageQuantityType.DatabaseQuotaMb, 10 * 1024, 1)
 					}
 				};
 
@@ -132,7 +132,7 @@ namespace Nortavex.Business.License
 					Modules = new List<int>() { },
 					Quantities = new List<LicensePackageQuantityData>()
 					{
-						new LicensePackageQuantityData(Core.LicensePackageQuantityType.ArchiveQuotaMb, 50 * 1024, 2)
+						new LicensePackageQuantityData(LicensePackageQuantityType.ArchiveQuotaMb, 50 * 1024, 2)
 					}
 				};
 
@@ -156,7 +156,7 @@ namespace Nortavex.Business.License
 					Version = "4.11.0.test_beta2.100500",
 					LicenseType = "On site",
 					CurrencyCode = "MNT",
-					SupportType = WS.Entities.Licenses.LicenseContractSupportType.Silver,
+					SupportType = LicenseContractSupportType.Silver,
 					SalesContractNumber = 1337
 				};
 			});
@@ -193,7 +193,7 @@ namespace Nortavex.Business.License
 				// Contract currency CHF differs from requester currency MNT, so tests can reach
 				// currency-mismatch handling.
 				return new LicenseContractData(DateTime.Today.AddDays(10), "CHF", lines,
-					WS.Entities.Licenses.LicenseContractSupportType.Silver);
+					LicenseContractSupportType.Silver);
 			});
 		}
 
@@ -253,8 +253,8 @@ namespace Nortavex.Business.License
 							Modules = new List<int>() { },
 							Quantities = new List<LicensePackageQuantityData>()
 							{
-								new LicensePackageQuantityData(Core.LicensePackageQuantityType.ArchiveQuotaMb, 50 * 1024, 2),
-								new LicensePackageQuantityData(Core.LicensePackageQuantityType.DatabaseQuotaMb, 10 * 1024, 1)
+								new LicensePackageQuantityData(LicensePackageQuantityType.ArchiveQuotaMb, 50 * 1024, 2),
+								new LicensePackageQuantityData(LicensePackageQuantityType.DatabaseQuotaMb, 10 * 1024, 1)
 							}
 						});
 					}
@@ -272,7 +272,7 @@ namespace Nortavex.Business.License
 							Modules = new List<int>() { },
 							Quantities = new List<LicensePackageQuantityData>()
 							{
-								new LicensePackageQuantityData(Core.LicensePackageQuantityType.ArchiveQuotaMb, 50 * 1024, 2)
+								new LicensePackageQuantityData(LicensePackageQuantityType.ArchiveQuotaMb, 50 * 1024, 2)
 							}
 						});
 					}
@@ -297,11 +297,11 @@ namespace Nortavex.Business.License
 			});
 		}
 
-		public async Task<WS.Entities.Licenses.LicenseRequestStatus> GetLicenseRequestStatusAsync(string token)
+		public async Task<LicenseRequestStatus> GetLicenseRequestStatusAsync(string token)
 		{
 			return await Task.Run(() =>
 			{
-				return WS.Entities.Licenses.LicenseRequestStatus.None;
+				return LicenseRequestStatus.None;
 			});
 		}
 	}

@@ -13,6 +13,12 @@ namespace Nortavex.Business.Location
 {
     public class NominatimGeocodingProvider : IGeocodingProvider
     {
+        /// <summary>
+        /// The search address of the geocoding service; the NOMINATIM_SEARCH_URL setting points
+        /// it elsewhere, e.g. at the local stand-in (http://127.0.0.1:8791/search).
+        /// </summary>
+        private static readonly string SearchUrl = Environment.GetEnvironmentVariable("NOMINATIM_SEARCH_URL") ?? "https://nominatim.openstreetmap.org/search";
+
         private readonly string userAgent;
 
         public NominatimGeocodingProvider(string userAgent)
@@ -65,7 +71,7 @@ namespace Nortavex.Business.Location
                 parameters.Add("country", address.Address.CountryName);
             }
 
-            return new Uri("https://nominatim.openstreetmap.org/search?" + string.Join("&", parameters.Select(x => x.Key + "=" + Uri.EscapeDataString(x.Value))));
+            return new Uri(SearchUrl + "?" + string.Join("&", parameters.Select(x => x.Key + "=" + Uri.EscapeDataString(x.Value))));
         }
 
         static readonly char[] separators = new char[] { ' ', ','};

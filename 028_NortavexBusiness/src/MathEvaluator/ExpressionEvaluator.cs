@@ -286,7 +286,7 @@ namespace Nortavex.Business.MathEvaluator
                             // real column name before the column check.
                             if (FieldMappings.ContainsKey(fieldSelector))
                                 fieldSelector = (string)FieldMappings[fieldSelector];
-                            needNewQuery = !dataTable.Columns.Exists(fieldSelector);
+                            needNewQuery = !dataTable.Columns[fieldSelector];
                         }
 
                         if (needNewQuery)

@@ -2,7 +2,6 @@ using OblaTec.BW2Browser.Tools;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Nortavex.Business.PropertyReferences;
 using Nortavex.Business.Recurrence;
 
 namespace Nortavex.Business.Recurrence
@@ -162,23 +161,23 @@ namespace Nortavex.Business.Recurrence
 		private void AddProperties()
 		{
 			Properties.Add(PatternDimensionPropertyName/* Runtime_Pattern_Dimension_ID*/
-				, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Dimension/* 5*/
+				, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID/* 5*/
 				, true
-				, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Read
+				, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal
 				, 0).BrowseGUID = Constants.Activities.Objects.RecurrencePattern.Guid;
-			Properties.Add(WeekDayDimensionPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Read, 0).BrowseGUID = Constants.Activities.Objects.DayOfTheWeek.Guid;
-			Properties.Add(DayDimensionPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Dimension,true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Read, 0).BrowseGUID = Constants.Activities.Objects.DayOfMonth.Guid;
-			Properties.Add(MonthDimensionPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Read, 0).BrowseGUID = Constants.Common.Objects.Month.Guid;
-			Properties.Add(IntervalPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Numeric, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Read, 0);
-			Properties.Add(WeekDayPatternPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Numeric, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Read, 0);
-			Properties.Add(DayPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Numeric, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Read, 0);
+			Properties.Add(WeekDayDimensionPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = Constants.Activities.Objects.DayOfTheWeek.Guid;
+			Properties.Add(DayDimensionPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID,true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = Constants.Activities.Objects.DayOfMonth.Guid;
+			Properties.Add(MonthDimensionPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = Constants.Common.Objects.Month.Guid;
+			Properties.Add(IntervalPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add(WeekDayPatternPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add(DayPropertyName, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 			AddDayOfWeekProperties();
 		}
 
 		private void AddDayOfWeekProperties()
 		{
 			foreach (string dayOfWeek in WeekDayPropertyNames.Keys)
-				Properties.Add(dayOfWeek, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Read, 0);
+				Properties.Add(dayOfWeek, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 		}
 
 

@@ -14,6 +14,10 @@ namespace Nortavex.Business.Recurrence
         Thursday,
         Friday,
         Saturday,
-        Sunday
+        Sunday,
+
+        // Names under which the recurrence settings know the same choices.
+        WorkingDay = Weekday,
+        NonWorkingDay = Weekendday
     }
 }

@@ -123,7 +123,7 @@ namespace Nortavex.Business.ResourceDisposition
             m_NonWorkTimes.Add(nonworktime);
         }
 
-        public void AddNonWorkTime(long id, System.DateTime start, System.DateTime end, string name)
+        public void AddNonWorkTime(long id, System.DateTime start, System.DateTime end, string name = null)
         {
             m_NonWorkTimes.Add(new NamedDateTimeInterval(id, name, start, end));
         }
@@ -133,7 +133,7 @@ namespace Nortavex.Business.ResourceDisposition
             return m_NonWorkTimes.RemoveAll(x => x.Id == id) > 0;
         }
 
-        public void AddAdditionalWorkTime(long id, System.DateTime start, System.DateTime end, string name)
+        public void AddAdditionalWorkTime(long id, System.DateTime start, System.DateTime end, string name = null)
         {
             AddAdditionalWorkTime(new NamedDateTimeInterval(id, name, start, end));
         }
@@ -165,7 +165,7 @@ namespace Nortavex.Business.ResourceDisposition
             }
         }
 
-        public void AddWorkTimeReduction(long id, System.DateTime start, System.DateTime end, string name)
+        public void AddWorkTimeReduction(long id, System.DateTime start, System.DateTime end, string name = null)
         {
             AddWorkTimeReduction(new NamedDateTimeInterval(id, name, start, end));
         }
@@ -193,7 +193,7 @@ namespace Nortavex.Business.ResourceDisposition
             }
         }
 
-        public void ValidateCalendars(WorkCalendar.ValidationBehavior behavior)
+        public void ValidateCalendars(WorkCalendar.ValidationBehavior behavior = WorkCalendar.ValidationBehavior.Remove)
         {
             foreach (EmployeeCalendar calendar in Calendars)
             {

@@ -1,4 +1,3 @@
-using Nortavex.Security.Data;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;

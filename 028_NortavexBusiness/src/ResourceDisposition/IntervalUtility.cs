@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 
-namespace Nortavex.Business.ResourceDisposition
+namespace Nortavex.Business
 {
     public sealed class IntervalUtility
     {

@@ -1,12 +1,9 @@
-using Nortavex.BW2Client.Extensions;
 using static Nortavex.Business.IntervalUtility;
-using Nortavex.Security.Data;
 using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Web;
 using System.Diagnostics;
-using OblaTec.DotNet.Extensions.XmlSerialization;
 
 namespace Nortavex.Business.ResourceDisposition
 {

@@ -266,7 +266,7 @@ namespace Nortavex.Business.ResourceDisposition
             }
             m_ValidationLevel = HolidayValidation;
         }
-        public void AddHoliday(long id, DateTime date, string name)
+        public void AddHoliday(long id, DateTime date, string name = null)
         {
             // A holiday always covers a whole calendar day, [date, date+1).
             date = date.Date;
@@ -338,7 +338,7 @@ namespace Nortavex.Business.ResourceDisposition
         // 2) all additional work times - all additional work times are not overlapping and not intersecting with regular work times (additional work time should be added only on the non-working day)
         // 3) all work time reductions - all work time reductions are not overlapping and fall onto work time only
 
-        public void Validate(ValidationBehavior behavior)
+        public void Validate(ValidationBehavior behavior = ValidationBehavior.Remove)
         {
             // Level 0 means nothing has changed since the last validation.
             if (m_ValidationLevel == 0)

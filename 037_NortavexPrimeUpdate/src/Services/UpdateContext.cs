@@ -12,6 +12,8 @@ using System.Threading;
 using System.Threading.Tasks;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Diagnostics.Extensions;
+using Portal = OblaTec.BW2Browser.Portal;
+using Assembly = System.Reflection.Assembly;
 
 namespace Nortavex.PrimeUpdate.Services
 {
@@ -139,8 +141,8 @@ namespace Nortavex.PrimeUpdate.Services
                 {
                     item = portal.OpenItem(guid,
                         isReadOnly
-                            ? OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Browse
-                            : OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Edit);
+                            ? OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly
+                            : OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite);
                 });
 
                 return new UpdateContextItem(item);

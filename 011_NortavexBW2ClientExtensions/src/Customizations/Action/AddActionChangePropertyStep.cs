@@ -18,13 +18,13 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
         private readonly Dictionary<string, string> propertyValues;
 
         public AddActionChangePropertyStep(long businessObjectId, string key, Dictionary<string, string> propertyValues, string captionKey, string pictureId, string menuKeyToAddAfter) 
-            : base(ActionType.ChangeProperty, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter)
+            : base(ActionType.PropertyChange, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter)
         {
             this.propertyValues = propertyValues;
         }
 
         public AddActionChangePropertyStep(long businessObjectId, string key, Dictionary<string, string> propertyValues, string captionKey, string pictureId, string menuKeyToAddAfter, int level)
-            : base(ActionType.ChangeProperty, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter, level)
+            : base(ActionType.PropertyChange, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter, level)
         {
             this.propertyValues = propertyValues;
         }
@@ -83,11 +83,11 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
         private Table BuildChangePropertyTable(Dictionary<string, string> propertyValues)
         {
             var tb = new Table();
-            tb.Columns.Add("Name", DataTypeEnum.String);
-            tb.Columns.Add("Value", DataTypeEnum.String);
+            tb.Columns.Add("Name", DataTypeEnum.tString);
+            tb.Columns.Add("Value", DataTypeEnum.tString);
             // The Null column tells a null value apart from an empty string, since Value stores
             // null as "".
-            tb.Columns.Add("Null", DataTypeEnum.Boolean);
+            tb.Columns.Add("Null", DataTypeEnum.tBoolean);
             // All rows are allocated up front, so the loop fills rows 0 to Count-1 in sorted
             // order. For example, keys B and A go to rows 0=A and 1=B.
             tb.Rows.Add(propertyValues.Count);

@@ -6,7 +6,6 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
-using Nortavex.Data;
 
 namespace Nortavex.BW2Client.Extensions.Customizations.Action {
     /// <summary>
@@ -20,12 +19,12 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action {
         private readonly string createItemGroupGuid;
         private readonly Dictionary<string, Dictionary<string, string>> defaultValues;
 
-        public AddActionCreateGroupItemStep(long businessObjectId, string key, string createItemGroupGuid, Dictionary<string, Dictionary<string, string>> defaultValues, string captionKey, string pictureId, string menuKeyToAddAfter) : base(ActionInfo.ActionType.Others, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter) {
+        public AddActionCreateGroupItemStep(long businessObjectId, string key, string createItemGroupGuid, Dictionary<string, Dictionary<string, string>> defaultValues, string captionKey, string pictureId, string menuKeyToAddAfter) : base(ActionInfo.ActionType.CreateItem, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter) {
             this.createItemGroupGuid = createItemGroupGuid;
             this.defaultValues = defaultValues;
         }
 
-        public AddActionCreateGroupItemStep(long businessObjectId, string key, string createItemGroupGuid, Dictionary<string, Dictionary<string, string>> defaultValues, string captionKey, string pictureId, string menuKeyToAddAfter, int level) : base(ActionInfo.ActionType.Others, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter, level) {
+        public AddActionCreateGroupItemStep(long businessObjectId, string key, string createItemGroupGuid, Dictionary<string, Dictionary<string, string>> defaultValues, string captionKey, string pictureId, string menuKeyToAddAfter, int level) : base(ActionInfo.ActionType.CreateItem, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter, level) {
             this.createItemGroupGuid = createItemGroupGuid;
             this.defaultValues = defaultValues;
         }
@@ -124,9 +123,9 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action {
         
         private Table BuildDefaultValuesTable(Dictionary<string, Dictionary<string, string>> defaultValues) {
             var result = new Table();
-            result.Columns.Add("BusinessObjectGuid", DataTypeEnum.DtGuid);
-            result.Columns.Add("Name", DataTypeEnum.DtString);
-            result.Columns.Add("Value", DataTypeEnum.DtString);
+            result.Columns.Add("BusinessObjectGuid", DataTypeEnum.tString);
+            result.Columns.Add("Name", DataTypeEnum.tString);
+            result.Columns.Add("Value", DataTypeEnum.tString);
             // Allocates one row per value across all members, e.g. 2 shared plus 3 member values
             // gives 5 rows.
             result.Rows.Add(defaultValues.Values.Select(x => x.Count).Sum());

@@ -4,7 +4,6 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
-using Nortavex.Data;
 
 namespace Nortavex.BW2Client.Extensions.Customizations.Action {
     /// <summary>
@@ -15,12 +14,12 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action {
         private readonly string createItemGuid;
         private readonly Dictionary<string, string > defaultValues;
 
-        public AddActionCreateItemStep(long businessObjectId, string key, string createItemGuid, Dictionary<string, string> defaultValues, string captionKey, string pictureId, string menuKeyToAddAfter) : base(ActionInfo.ActionType.Others, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter) {
+        public AddActionCreateItemStep(long businessObjectId, string key, string createItemGuid, Dictionary<string, string> defaultValues, string captionKey, string pictureId, string menuKeyToAddAfter) : base(ActionInfo.ActionType.CreateItem, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter) {
             this.createItemGuid = createItemGuid;
             this.defaultValues = defaultValues;
         }
 
-        public AddActionCreateItemStep(long businessObjectId, string key, string createItemGuid, Dictionary<string, string> defaultValues, string captionKey, string pictureId, string menuKeyToAddAfter, int level) : base(ActionInfo.ActionType.Others, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter, level) {
+        public AddActionCreateItemStep(long businessObjectId, string key, string createItemGuid, Dictionary<string, string> defaultValues, string captionKey, string pictureId, string menuKeyToAddAfter, int level) : base(ActionInfo.ActionType.CreateItem, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter, level) {
             this.createItemGuid = createItemGuid;
             this.defaultValues = defaultValues;
         }
@@ -74,9 +73,9 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action {
         
         private Table BuildDefaultValuesTable(Dictionary<string, string> defaultValues) {
             var result = new Table();
-            result.Columns.Add("BusinessObjectGuid", DataTypeEnum.DtGuid);
-            result.Columns.Add("Name", DataTypeEnum.DtString);
-            result.Columns.Add("Value", DataTypeEnum.DtString);
+            result.Columns.Add("BusinessObjectGuid", DataTypeEnum.tString);
+            result.Columns.Add("Name", DataTypeEnum.tString);
+            result.Columns.Add("Value", DataTypeEnum.tString);
             // One row per default value; with no values the table is empty.
             result.Rows.Add(defaultValues.Count);
 

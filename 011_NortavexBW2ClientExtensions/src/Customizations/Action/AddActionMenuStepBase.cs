@@ -91,7 +91,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
                 // Recomputes the expected position. An entry placed after a group sits one level
                 // inside it, so a group at level 2 gives level 3. After any other action it stays
                 // on the same level.
-                if (keyAction.Type == ActionType.Group)
+                if (keyAction.Type == ActionType.MenuStructure)
                     atLevel = keyAction.Level + 1;
                 else
                     atLevel = keyAction.Level;

@@ -9,12 +9,12 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
     public class AddActionMenuStructureStep : AddActionMenuStepBase
     {
         public AddActionMenuStructureStep(long businessObjectId, string key, string captionKey, string pictureId, string menuKeyToAddAfter)
-            : base(ActionType.Group, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter)
+            : base(ActionType.MenuStructure, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter)
         {
         }
 
         public AddActionMenuStructureStep(long businessObjectId, string key, string captionKey, string pictureId, string menuKeyToAddAfter, int level)
-            : base(ActionType.Group, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter, level)
+            : base(ActionType.MenuStructure, businessObjectId, key, captionKey, pictureId, menuKeyToAddAfter, level)
         {
         }
 

@@ -53,12 +53,12 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
 
             // in action group menu it is not possible to set action security rules,
             // so need to skip it and return CanApply = false.
-            if (actionData.Type == ActionInfo.ActionType.Group)
+            if (actionData.Type == ActionInfo.ActionType.MenuStructure)
                 return false;
 
             // The role must resolve to an item of the role business object; a lookup result of
             // zero means it does not exist.
-            if (businessObject.Portal.Cache.LookupItemID(RoleBusinessObjectGuid, this.roleGuid) == 0)
+            if (businessObject.Portal.Cache.get_LookupItemID(RoleBusinessObjectGuid, this.roleGuid, "[{Item_Guid}]") == 0)
                 return false;
 
             // Refuses to add a second row for a role already listed, comparing role guids without

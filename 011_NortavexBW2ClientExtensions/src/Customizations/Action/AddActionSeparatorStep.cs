@@ -9,13 +9,13 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
     public class AddActionSeparatorStep : AddActionMenuStepBase
     {
         public AddActionSeparatorStep(long businessObjectId, string key, string menuKeyToAddAfter)
-            : base(ActionType.NA, businessObjectId, key, "-----", null, menuKeyToAddAfter)
+            : base(ActionType.Separator, businessObjectId, key, "-----", null, menuKeyToAddAfter)
         {
         }
 
 
         public AddActionSeparatorStep(long businessObjectId, string key, string menuKeyToAddAfter, int level)
-            : base(ActionType.NA, businessObjectId, key, "-----", null, menuKeyToAddAfter, level)
+            : base(ActionType.Separator, businessObjectId, key, "-----", null, menuKeyToAddAfter, level)
         {
         }
 

@@ -36,7 +36,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
 
             // Only group actions carry a grouping type.
             return
-                actionData.Type == ActionInfo.ActionType.Group;
+                actionData.Type == ActionInfo.ActionType.MenuStructure;
         }
 
         public bool IsApplied(BusinessObjectBase businessObject)

@@ -50,11 +50,11 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action {
         public bool CanApply(BusinessObjectBase businessObject) {
             var actionInfo = businessObject.GetActionByKey(key);
 
-            if (actionInfo.Type == ActionInfo.ActionType.ActionFolder)
+            if (actionInfo.Type == ActionInfo.ActionType.MenuStructure)
                 return false;
 
             // The role must exist in the cache; an id of 0 means it was not found.
-            if (((BusinessItem)businessObject).Portal.Cache.LookupItemID(RoleBusinessObjectGuid, roleGuid, "[{Item_Guid}]") == 0)
+            if (((BusinessItem)businessObject).Portal.Cache.get_LookupItemID(RoleBusinessObjectGuid, roleGuid, "[{Item_Guid}]") == 0)
                 return false;
 
             // Only applicable while the action still has a row for the role, which also keeps the

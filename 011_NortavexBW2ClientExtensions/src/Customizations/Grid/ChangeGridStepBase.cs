@@ -37,10 +37,10 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid
                 bi.StartAutomaticCustomization((BusinessItem)businessObject);
                 // This cast throws if the control is missing or is not an updatable grid, unlike
                 // the checks in CanApply and IsApplied.
-                IUpdatableGridInfo tg = (IUpdatableGridInfo)bi.Host.get_Control(gridKey);
+                IUpdatableGridInfo tg = (IUpdatableGridInfo)bi.Host[gridKey];
                 // we have to use Application.Invoke to see the column after modification
                 ((BusinessItem)businessObject).Portal.Application.Invoke(
-                    new Action(
+                    new System.Action(
                         () =>
                         {
                             Apply(tg);
@@ -64,7 +64,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid
                 bi.Show(true);
                 // A missing control, or one that is not an updatable grid, makes the step
                 // inapplicable instead of throwing.
-                if (!(bi.Host.get_Control(gridKey) is IUpdatableGridInfo tg))
+                if (!(bi.Host[gridKey] is IUpdatableGridInfo tg))
                 {
                     return false;
                 }
@@ -85,7 +85,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid
                 // The grid is read from a newly shown copy, so the check sees the saved state
                 // rather than the state in memory.
                 copiedItem.Show(true);
-                if (!(copiedItem.Host.get_Control(gridKey) is IUpdatableGridInfo tg))
+                if (!(copiedItem.Host[gridKey] is IUpdatableGridInfo tg))
                 {
                     return false;
                 }

@@ -18,7 +18,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
         {
             // A key is required exactly when numbering is enabled: type None with a key, or
             // another type without one, throws.
-            if ((autoNumberType == PropertyInfo.AutoNumberType.None) == !String.IsNullOrEmpty(autoNumberKey))
+            if ((autoNumberType == PropertyInfo.AutoNumberType.No) == !String.IsNullOrEmpty(autoNumberKey))
             {
                 throw new ArgumentException(nameof(autoNumberKey));
             }
@@ -45,11 +45,9 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
             var prop = businessObject.GetPropertyByName(propertyName);
             // Enabling numbering requires a property without content type; disabling is allowed
             // for any content type.
-            return (prop.ContentType == PropertyInfo.ContentType.None ||
-                    autoNumberType == PropertyInfo.AutoNumberType.None) &&
-                   (prop.DataType == BusinessProperty.BusinessPropertyDataTypeEnum.Text ||
-                    prop.DataType == BusinessProperty.BusinessPropertyDataTypeEnum.Memo)
-                ;
+            return (prop.ContentType == PropertyInfo.ContentType.ctNormal ||
+                    autoNumberType == PropertyInfo.AutoNumberType.No) &&
+                   prop.DataType == BusinessProperty.BusinessPropertyDataTypeEnum.tString;
         }
 
         public bool IsApplied(BusinessObjectBase businessObject)
@@ -67,7 +65,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
 
         public override string ToString()
         {
-            if (autoNumberType == PropertyInfo.AutoNumberType.None)
+            if (autoNumberType == PropertyInfo.AutoNumberType.No)
             {
                 return "Disable autonumber for [" + propertyName + "]";
             }

@@ -35,8 +35,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
         {
             // Properties with an auto number type may only be switched to the Normal content type;
             // any other content type is allowed only when AutoNumberType is None.
-            return businessObject.GetPropertyByName(propertyName).AutoNumberType == PropertyInfo.AutoNumberType.None
-                   || contentType == PropertyInfo.ContentType.Normal;
+            return businessObject.GetPropertyByName(propertyName).AutoNumberType == PropertyInfo.AutoNumberType.No
+                   || contentType == PropertyInfo.ContentType.ctNormal;
         }
 
         public bool IsApplied(BusinessObjectBase businessObject)

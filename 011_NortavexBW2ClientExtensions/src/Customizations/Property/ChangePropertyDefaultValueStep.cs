@@ -97,7 +97,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
         private string GetValueAsString(BusinessProperty property)
         {
             // boolean case
-            if (property.DataType == BusinessProperty.BusinessPropertyDataTypeEnum.Boolean)
+            if (property.DataType == BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
             {
                 // Booleans compare as "1"/"0", so a default of "1" matches true.
                 return property.ValueAsBoolean ? "1" : "0";

@@ -49,8 +49,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
             IUpdatablePropertyInfo tp = businessObject.GetPropertyByName(propertyName);
             // Only Double and Integer properties take a maximum; every other data type makes the
             // step inapplicable.
-            return tp.DataType == BusinessProperty.BusinessPropertyDataTypeEnum.Double
-                || tp.DataType == BusinessProperty.BusinessPropertyDataTypeEnum.Integer;
+            return tp.DataType == BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal
+                || tp.DataType == BusinessProperty.BusinessPropertyDataTypeEnum.tInteger;
         }
 
         public bool IsApplied(BusinessObjectBase businessObject)

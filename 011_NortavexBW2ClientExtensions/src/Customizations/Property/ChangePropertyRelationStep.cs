@@ -33,7 +33,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
         {
             // currently, we only support string properties
             if (businessObject.GetPropertyByName(propertyName).DataType !=
-                BusinessProperty.BusinessPropertyDataTypeEnum.String)
+                BusinessProperty.BusinessPropertyDataTypeEnum.tString)
             {
                 return false;
             }

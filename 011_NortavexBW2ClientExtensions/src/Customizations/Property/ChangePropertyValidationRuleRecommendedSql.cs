@@ -32,7 +32,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
             // A missing property throws here instead of returning false, unlike the default-value
             // step.
             return businessObject.GetPropertyByName(propertyName).DataType ==
-                   BusinessProperty.BusinessPropertyDataTypeEnum.String;
+                   BusinessProperty.BusinessPropertyDataTypeEnum.tString;
         }
 
         public bool IsApplied(BusinessObjectBase businessObject)

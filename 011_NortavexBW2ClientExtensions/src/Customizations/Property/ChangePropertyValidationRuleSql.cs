@@ -30,7 +30,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
         {
             // A missing property throws here rather than returning false.
             return businessObject.GetPropertyByName(propertyName).DataType ==
-                   BusinessProperty.BusinessPropertyDataTypeEnum.String;
+                   BusinessProperty.BusinessPropertyDataTypeEnum.tString;
         }
 
         public bool IsApplied(BusinessObjectBase businessObject)

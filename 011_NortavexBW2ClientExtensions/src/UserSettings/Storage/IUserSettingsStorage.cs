@@ -9,7 +9,7 @@ namespace Nortavex.BW2Client.Extensions.UserSettings.Storage
     public interface IUserSettingsStorage
     {
         SettingsCollection Read(UserSettingsBusinessObject settingsBusinessObject);
-        IEnumerable<(UserSettingsBusinessObject businessObject, SettingsCollection collection)> ReadAll();
+        IEnumerable<(UserSettingsBusinessObject SettingsBusinessObject, SettingsCollection SettingsCollection)> ReadAll();
         void Write(SettingsCollection settingsCollection, UserSettingsBusinessObject settingsBusinessObject);
         void Delete(UserSettingsBusinessObject settingsBusinessObject);
         void DeleteAll();

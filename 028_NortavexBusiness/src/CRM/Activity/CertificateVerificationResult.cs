@@ -2,7 +2,6 @@ namespace Nortavex.Business.CRM.Activity;
 
 using System;
 using System.Security.Cryptography.X509Certificates;
-using Constants;
 
 /// <summary>
 /// Use Fail or Success; the constructor is private so HasErrors and Messages always agree.

@@ -9,7 +9,6 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
-using Constants;
 using Diag = System.Diagnostics;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
@@ -94,8 +93,8 @@ public class SecurityManageController
                 }
 
                 var securSettings = (List<ItemSecuritySetting>)secBusItem.GetObject("ItemSecuritySettings");
-                businessItem.ActionCallerInfo.CustomData["Runtime_Private_Dimension_ID"] = secBusItem.Properties["Runtime_Private_Dimension_ID"].Value;
-                businessItem.ActionCallerInfo.CustomData["Runtime_SecSetting"] = securSettings;
+                businessItem.ActionCallerInfo["Runtime_Private_Dimension_ID"] = secBusItem.Properties["Runtime_Private_Dimension_ID"].Value;
+                businessItem.ActionCallerInfo["Runtime_SecSetting"] = securSettings;
                 return (secBusItem.Properties["Runtime_Private_Dimension_ID"].ValueAsInt64, securSettings);
             }
             finally
@@ -112,7 +111,7 @@ public class SecurityManageController
 
         // Expects CustomData to have been filled by the first call. The cast of the dimension
         // value throws if that entry holds no long.
-        return ((long)businessItem.ActionCallerInfo.CustomData["Runtime_Private_Dimension_ID"], (List<ItemSecuritySetting>)businessItem.ActionCallerInfo.CustomData["Runtime_SecSetting"] ?? new List<ItemSecuritySetting>());
+        return ((long)businessItem.ActionCallerInfo["Runtime_Private_Dimension_ID"], (List<ItemSecuritySetting>)businessItem.ActionCallerInfo["Runtime_SecSetting"] ?? new List<ItemSecuritySetting>());
     }
 
     /// <summary>

@@ -1,5 +1,5 @@
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Controls.TreeGrid;
+using static OblaTec.BW2Browser.Controls.TreeGrid;
 
 namespace Nortavex.Business.CRM.Documents
 {

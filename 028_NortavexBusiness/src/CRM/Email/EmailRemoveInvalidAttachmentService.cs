@@ -5,7 +5,6 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BPM;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
@@ -41,7 +40,7 @@ public class EmailRemoveInvalidAttachmentService
         BusinessItem email = null;
         try
         {
-            email = this.portal.OpenItem(emailId, BusinessItem.OpenStyle.WaitOnOpen, null);
+            email = this.portal.OpenItem(emailId, BusinessItem.OpenStyle.OpenForWrite, null);
             var invalidPropertyMatched = email.Properties["Activity_Keywords"];
             var invalidPropTextValue = invalidPropertyMatched.ValueAsString ?? string.Empty;
             // The keywords text keeps its old value; the marker and names are appended, for

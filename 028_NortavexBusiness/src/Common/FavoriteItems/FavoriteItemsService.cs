@@ -3,7 +3,6 @@
 using System;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Database;
-using Nortavex.Business.Helpers;
 
 #endregion
 

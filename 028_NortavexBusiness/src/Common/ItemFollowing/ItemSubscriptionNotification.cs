@@ -1,4 +1,3 @@
-using Nortavex.Business.FinancialMessages.Common;
 
 namespace Nortavex.Business.Common.ItemFollowing
 {

@@ -8,7 +8,6 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Finance.GeneralLedger.FinancialStatements;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Business.MathEvaluator;
 
@@ -58,13 +57,13 @@ namespace Nortavex.Business.Finance.GeneralLedger
         /// </summary>
         private void AddColumns(Table tb)
         {
-            if (!tb.Columns.Exists("Structure_Code_MaxParent")) tb.Columns.Add("Structure_Code_MaxParent", DataTypeEnum.String);
-            if (!tb.Columns.Exists("Report_Type")) tb.Columns.Add("Report_Type", DataTypeEnum.Integer);
-            if (!tb.Columns.Exists("Balance_Total_Saldo")) tb.Columns.Add("Balance_Total_Saldo", DataTypeEnum.Decimal);
-            if (!tb.Columns.Exists("Balance_Total_SaldoFAC")) tb.Columns.Add("Balance_Total_SaldoFAC", DataTypeEnum.Decimal);
-            if (tb.Columns.Exists("FinancialAccount_Saldo_BC_Prev"))
+            if (!tb.Columns["Structure_Code_MaxParent"]) tb.Columns.Add("Structure_Code_MaxParent", DataTypeEnum.tString);
+            if (!tb.Columns["Report_Type"]) tb.Columns.Add("Report_Type", DataTypeEnum.tInteger);
+            if (!tb.Columns["Balance_Total_Saldo"]) tb.Columns.Add("Balance_Total_Saldo", DataTypeEnum.tDecimal);
+            if (!tb.Columns["Balance_Total_SaldoFAC"]) tb.Columns.Add("Balance_Total_SaldoFAC", DataTypeEnum.tDecimal);
+            if (tb.Columns["FinancialAccount_Saldo_BC_Prev"])
             {
-                if (!tb.Columns.Exists("Balance_Total_Saldo_Prev")) tb.Columns.Add("Balance_Total_Saldo_Prev", DataTypeEnum.Decimal);
+                if (!tb.Columns["Balance_Total_Saldo_Prev"]) tb.Columns.Add("Balance_Total_Saldo_Prev", DataTypeEnum.tDecimal);
             }
         }
 
@@ -200,7 +199,7 @@ namespace Nortavex.Business.Finance.GeneralLedger
                         for (var columnIndex = 0; columnIndex <= negativeColumns.GetUpperBound(0); columnIndex++)
                         {
                             var columnName = negativeColumns[columnIndex];
-                            if (tb.Columns.Exists(columnName))
+                            if (tb.Columns[columnName])
                             {
                                 tb.SetValue(i, columnName, -tb.GetValueAsDecimal(i, columnName));
                             }
@@ -218,7 +217,7 @@ namespace Nortavex.Business.Finance.GeneralLedger
 
                     tb.SetValue(i, "Balance_Total_Saldo", dimensionRatio * tb.GetValueAsDecimal(i, "FinancialAccount_Saldo_BC"));
                     tb.SetValue(i, "Balance_Total_SaldoFAC", dimensionRatio * tb.GetValueAsDecimal(i, "FinancialAccount_Saldo"));
-                    if (tb.Columns.Exists("Balance_Total_Saldo_Prev"))
+                    if (tb.Columns["Balance_Total_Saldo_Prev"])
                     {
                         tb.SetValue(i, "Balance_Total_Saldo_Prev", dimensionRatio * tb.GetValueAsDecimal(i, "FinancialAccount_Saldo_BC_Prev"));
                     }
@@ -261,12 +260,12 @@ namespace Nortavex.Business.Finance.GeneralLedger
                             tb.SetValue(iRow, "FinancialAccount_Saldo_BC", bcsaldo);
                         }
 
-                        if (tb.Columns.Exists("FinancialAccount_Saldo_BC_Prev") && bcsaldoPrev != 0)
+                        if (tb.Columns["FinancialAccount_Saldo_BC_Prev"] && bcsaldoPrev != 0)
                         {
                             tb.SetValue(iRow, "FinancialAccount_Saldo_BC_Prev", bcsaldoPrev);
                         }
 
-                        if (tb.Columns.Exists("FinancialAccount_PercentChange") && percentchange != 0)
+                        if (tb.Columns["FinancialAccount_PercentChange"] && percentchange != 0)
                         {
                             tb.SetValue(iRow, "FinancialAccount_PercentChange", percentchange);
                         }
@@ -325,12 +324,12 @@ namespace Nortavex.Business.Finance.GeneralLedger
                 {
                     saldo += tb.GetValueAsDecimal(row, "FinancialAccount_Saldo");
                     bcsaldo += tb.GetValueAsDecimal(row, "FinancialAccount_Saldo_BC");
-                    if (tb.Columns.Exists("FinancialAccount_Saldo_BC_Prev"))
+                    if (tb.Columns["FinancialAccount_Saldo_BC_Prev"])
                     {
                         bcsaldoPrev += tb.GetValueAsDecimal(row, "FinancialAccount_Saldo_BC_Prev");
                     }
 
-                    if (tb.Columns.Exists("FinancialAccount_PercentChange"))
+                    if (tb.Columns["FinancialAccount_PercentChange"])
                     {
                         // This is recomputed after each child from the running sums, so the last
                         // matching child decides the value.

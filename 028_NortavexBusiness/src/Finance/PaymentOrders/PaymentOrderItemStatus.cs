@@ -10,6 +10,9 @@ namespace Nortavex.Business.Finance.PaymentOrders
         Processing = 1,
         Successful = 2,
         FailedAndConfirmed = 3,
-        SuccessfulAndConfirmed = 4
+        SuccessfulAndConfirmed = 4,
+
+        // A confirmed item, as the payment order checks name it: paid and confirmed.
+        Confirmed = SuccessfulAndConfirmed
     }
 }

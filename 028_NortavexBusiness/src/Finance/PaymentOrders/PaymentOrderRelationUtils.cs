@@ -4,7 +4,6 @@ using System.Linq;
 using OblaTec.BW2Browser;
 
 using Nortavex.ObjectModel;
-using Nortavex.Shared;
 
 namespace Nortavex.Business.Finance.PaymentOrders
 {

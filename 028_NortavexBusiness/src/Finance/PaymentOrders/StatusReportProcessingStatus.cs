@@ -7,6 +7,11 @@ namespace Nortavex.Business.Finance.PaymentOrders
     {
         Completed,
         NotFound,
-        Interrupted
+        Interrupted,
+
+        // Names under which callers know the same outcomes.
+        Success = Completed,
+        FailedToFindOrder = NotFound,
+        ProcessingException = Interrupted
     }
 }

@@ -5,7 +5,7 @@ namespace Nortavex.Business.Finance.VatDeclaration
     /// <summary>
     /// Holds generated VAT declaration XML together with the end of its reporting period.
     /// </summary>
-    public class ElectronicVatDeclaration
+    public partial class ElectronicVatDeclaration
     {
         public string XmlData { get; }
         public DateTime ReportingTill { get; }

@@ -9,6 +9,7 @@ using OblaTec.BW2Browser.Tools;
 using Microsoft.VisualBasic;
 using Nortavex.Common.Payments.CustomerCreditTransferInitiation.Helpers;
 using Nortavex.Utils;
+using Constants = Nortavex.Business.Constants;
 
 
 internal class VatDeclarationDataLoader

@@ -1,6 +1,5 @@
 using System;
 using Nortavex.Business.Products.PriceCalculator;
-using Nortavex.Business.Products.PriceCalculator.Base;
 
 namespace Nortavex.Business.Products.ServicePriceCalculator
 {

@@ -137,7 +137,7 @@ FROM terpProjectsTasks WHERE ProjectTask_Project_ID = {0}", projectId);
 				scr.AddSelect("project", sqlProject);
 				// The database decides which branch runs, using the TaskCount from the "project"
 				// result, so both branches fill the same "projecttasks" result.
-				scr.AddIf(OblaTec.BW2Global.DBCondition.GreaterOrEqualThan, "[{ResultSet.project.TaskCount}]>=25");
+				scr.AddIf(OblaTec.BW2Global.DBCondition.CompareValue, "[{ResultSet.project.TaskCount}]>=25");
 				scr.AddSelect("projecttasks", sqlProjectTasks);
 				scr.AddElse();
 				scr.AddSelect("projecttasks", sqlProjectTasksFull);

@@ -25,24 +25,24 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column {
             var bi = (BusinessItem)businessObject;
             // The copy is always closed in the finally block, even when the control lookup or the
             // cast throws.
-            var newBi = bi.Portal.CreateItem(bi.ItemGuid, false);
+            var newBi = bi.Portal.CreateItem(bi.GUID, false);
                        
             try {
                 newBi.StartAutomaticCustomization(bi);
 
                 // A hard cast: if the control is not an updatable grid this throws, while the
                 // checks below return false for that case instead.
-                var tg = (IUpdatableGridInfo)newBi.Host.Control(gridKey);
+                var tg = (IUpdatableGridInfo)newBi.Host[gridKey];
                 
                 // Customization mode calls run on the application thread through Invoke; ending
                 // the item customization must come after the grid mode ends.
-                Action action = () => {
+                System.Action action = () => {
                     tg.StartAutomaticCustomizationMode();
                     tg.AddColumn(columnName,gridColumnGuid);
                     tg.EndAutomaticCustomizationMode();
                     newBi.EndAutomaticCustomization();                    
                 };
-                bi.Portal.Application.Invoke(action);                
+                bi.Portal.Application.Invoke(action, null);                
             } finally {
                 BusinessItem.CloseItemIfOpen(newBi);
             }
@@ -50,14 +50,14 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column {
         
         public bool CanApply(BusinessObjectBase businessObject) {
             var bi = (BusinessItem)businessObject;
-            var newBi = bi.Portal.CreateItem(bi.ItemGuid, false);
+            var newBi = bi.Portal.CreateItem(bi.GUID, false);
 
             try {
                 // The item is shown before the control lookup; the grid control is looked up only
                 // after that.
                 newBi.Show(true);
                 
-                if (!(newBi.Host.Control(gridKey) is IUpdatableGridInfo tg))
+                if (!(newBi.Host[gridKey] is IUpdatableGridInfo tg))
                     return false;
 
                 // Applicable only while no column with this guid exists, so a rerun never adds a
@@ -71,12 +71,12 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column {
 
         public bool IsApplied(BusinessObjectBase businessObject) {
             var bi = (BusinessItem)businessObject;
-            var newBi = bi.Portal.CreateItem(bi.ItemGuid, false);
+            var newBi = bi.Portal.CreateItem(bi.GUID, false);
             
             try {
                 newBi.Show(true);
             
-                if (!(newBi.Host.Control(gridKey) is IUpdatableGridInfo tg))
+                if (!(newBi.Host[gridKey] is IUpdatableGridInfo tg))
                     return false;
 
                 IUpdatableGridColumnInfo gridColumn = tg.GetColumn(gridColumnGuid);

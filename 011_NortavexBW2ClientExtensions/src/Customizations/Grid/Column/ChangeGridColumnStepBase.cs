@@ -40,12 +40,12 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column
                 bi.StartAutomaticCustomization((BusinessItem)businessObject);
 
                 // This cast throws if the control is missing or is not an updatable grid.
-                IUpdatableGridInfo tg = (IUpdatableGridInfo)bi.Host.get_Control(gridKey);
+                IUpdatableGridInfo tg = (IUpdatableGridInfo)bi.Host[gridKey];
 
                 // we have to use Application.Invoke
                 // to see the column after modification
                 ((BusinessItem)businessObject).Portal.Application.Invoke(
-                    new Action(
+                    new System.Action(
                         () =>
                         {
                             // The column change sits between the grid's own customization mode
@@ -72,7 +72,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column
             try
             {
                 bi.Show(true);
-                if (!(bi.Host.get_Control(gridKey) is IUpdatableGridInfo tg))
+                if (!(bi.Host[gridKey] is IUpdatableGridInfo tg))
                 {
                     return false;
                 }
@@ -94,7 +94,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column
             try
             {
                 copiedItem.Show(true);
-                if (!(copiedItem.Host.get_Control(gridKey) is IUpdatableGridInfo tg))
+                if (!(copiedItem.Host[gridKey] is IUpdatableGridInfo tg))
                 {
                     return false;
                 }

@@ -21,10 +21,10 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column
         private static readonly IDictionary<ItemCacheFormat, string> itemCacheFormats
             = new Dictionary<ItemCacheFormat, string>
             {
-                { ItemCacheFormat.ShortCaption, "Short" },
-                { ItemCacheFormat.MediumCaption, "Medium" },
-                { ItemCacheFormat.FullCaption, "Long" },
-                { ItemCacheFormat.PictureName, "PictureName" }
+                { ItemCacheFormat.Short, "Short" },
+                { ItemCacheFormat.Medium, "Medium" },
+                { ItemCacheFormat.Long, "Long" },
+                { ItemCacheFormat.PictureKey, "PictureName" }
             };
 
         public ChangeGridColumnTranslateFormatStep(long businessObjectId, string gridKey, string gridColumnGuid, string columnName, string translateFormat)

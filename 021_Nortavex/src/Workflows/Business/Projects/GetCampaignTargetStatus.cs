@@ -1,6 +1,5 @@
 using System;
 using System.Activities;
-using System.Activities.Presentation.PropertyEditing;
 
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;

@@ -1,6 +1,5 @@
 using System.Text;
 using System.Activities;
-using System.Activities.Presentation.PropertyEditing;
 
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Database;

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using Nortavex.Business.Finance.Processing.Builders;
 using Nortavex.Business.Finance.Processing.Structures;
 using Nortavex.Common.Payments.CustomerCreditTransferInitiation.Helpers;
-using Nortavex.Shared.Service;
 
 namespace Nortavex.Business.Finance.Processing.BuilderFactories
 {

@@ -6,6 +6,9 @@ namespace Nortavex.Business.Finance.Processing.BuilderFactories
         /// Automatic and manual modes; the mode controls how builders are used.
         /// </summary>
         Automatic,
-        Manual
+        Manual,
+
+        // Manual mode links no cleared document to an existing payment.
+        SkipLinkToCleared = Manual
     }
 }

@@ -9,5 +9,10 @@ namespace Nortavex.Business.Finance.Processing.Structures
         Released,
         Checking,
         Closed,
+        ReadOnly,
+        AcceptedByDebtor,
+
+        // The closed edit status, as the data loader names it.
+        Final = Closed,
     }
 }

@@ -7,5 +7,9 @@ namespace Nortavex.Business.Finance.Processing.Structures
         /// </summary>
         CreditorDocument = 1,
         DebtorDocument = 2,
+
+        // Names under which callers know the same document kinds.
+        Purchase = CreditorDocument,
+        Sales = DebtorDocument,
     }
 }

@@ -1,4 +1,3 @@
-using Nortavex.Business.Finance.DebtorService;
 
 namespace Nortavex.Business.Finance.Processing.Structures
 {

@@ -8,7 +8,7 @@ namespace Nortavex.Business.Finance.Processing.Utils
     /// </summary>
     internal static class BankTransactionDateHelper
     {
-        public static DateTime GetDateForProcessing(IBankTransaction transaction)
+        public static DateTime GetDateForProcessing(this IBankTransaction transaction)
         {
             // In booking-date mode the booking date is used, falling back to the value date when
             // it is MinValue. In the other mode the preference is reversed.

@@ -579,7 +579,7 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V08
 
 			// Parts go country, town, postcode, street, building, skipping empty ones. The result
 			// is capped at 250 characters.
-			return Utils.Truncate(string.Join(", ", addressSections), 250);
+			return global::Nortavex.Business.Finance.Messages.Utils.PaymentGeneratorUtils.Truncate(string.Join(", ", addressSections), 250);
 		}
 
 		/// <summary>

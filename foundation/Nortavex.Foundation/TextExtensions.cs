@@ -3,7 +3,7 @@ namespace Nortavex
     /// <summary>
     /// Text helpers of the Nortavex namespace.
     /// </summary>
-    public static class StringExtensions
+    public static class TextExtensions
     {
         /// <summary>
         /// The text itself, or the fallback when the text is null or "".

@@ -1,0 +1,12 @@
+// Stand-in for DevExpress.LookAndFeel.UserLookAndFeel (no registry serves DevExpress): the paint
+// style an element asks for. The stand-in controls paint as their WinForms bases do, so the
+// style is kept for the caller only.
+namespace DevExpress.LookAndFeel
+{
+    public class UserLookAndFeel
+    {
+        public bool UseDefaultLookAndFeel { get; set; } = true;
+
+        public LookAndFeelStyle Style { get; set; } = LookAndFeelStyle.Skin;
+    }
+}

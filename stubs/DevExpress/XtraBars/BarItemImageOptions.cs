@@ -1,0 +1,35 @@
+// Stand-in for DevExpress.XtraBars.BarItemImageOptions (no registry serves DevExpress): the
+// images of a bar item; a ribbon button shows LargeImage (or Image) above its caption.
+using System;
+using System.Drawing;
+
+namespace DevExpress.XtraBars
+{
+    public class BarItemImageOptions
+    {
+        private Image image;
+        private Image largeImage;
+
+        internal event EventHandler Changed;
+
+        public Image Image
+        {
+            get => image;
+            set
+            {
+                image = value;
+                Changed?.Invoke(this, EventArgs.Empty);
+            }
+        }
+
+        public Image LargeImage
+        {
+            get => largeImage;
+            set
+            {
+                largeImage = value;
+                Changed?.Invoke(this, EventArgs.Empty);
+            }
+        }
+    }
+}

@@ -1,0 +1,70 @@
+// Stand-in for DevExpress.XtraEditors.LabelControl (no registry serves DevExpress): a WinForms
+// Label. With AllowHtmlString, <href=address>text</href> in Text shows as a link (the text,
+// blue and underlined) and a click on it raises HyperlinkClick with the address.
+using System.Drawing;
+using System.Text.RegularExpressions;
+using System.Windows.Forms;
+using DevExpress.Utils;
+
+namespace DevExpress.XtraEditors
+{
+    public class LabelControl : Label
+    {
+        private static readonly Regex LinkPattern = new Regex("<href=([^>]*)>(.*?)</href>", RegexOptions.IgnoreCase | RegexOptions.Singleline);
+
+        private string markup;
+        private bool allowHtmlString;
+        private string link;
+        private string linkText;
+
+        public event HyperlinkClickEventHandler HyperlinkClick;
+
+        public bool AllowHtmlString
+        {
+            get => allowHtmlString;
+            set
+            {
+                allowHtmlString = value;
+                Text = markup;
+            }
+        }
+
+        /// <summary>The text as given, tags included; the label shows it without the tags.</summary>
+        public override string Text
+        {
+            get => markup ?? base.Text;
+            set
+            {
+                markup = value;
+                link = null;
+                linkText = null;
+                var shown = value;
+                if (allowHtmlString && value != null)
+                {
+                    var match = LinkPattern.Match(value);
+                    if (match.Success)
+                    {
+                        link = match.Groups[1].Value.Trim('"', '\'');
+                        linkText = match.Groups[2].Value;
+                    }
+
+                    shown = LinkPattern.Replace(value, "$2");
+                }
+
+                base.Text = shown;
+                Cursor = link == null ? Cursors.Default : Cursors.Hand;
+                ForeColor = link == null ? SystemColors.ControlText : Color.Blue;
+                Font = new Font(Font, link == null ? FontStyle.Regular : FontStyle.Underline);
+            }
+        }
+
+        protected override void OnClick(System.EventArgs e)
+        {
+            base.OnClick(e);
+            if (link != null)
+            {
+                HyperlinkClick?.Invoke(this, new HyperlinkClickEventArgs(link, linkText));
+            }
+        }
+    }
+}

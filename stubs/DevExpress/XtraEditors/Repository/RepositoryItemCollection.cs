@@ -1,0 +1,10 @@
+// Stand-in for DevExpress.XtraEditors.Repository.RepositoryItemCollection (no registry serves
+// DevExpress): the editor settings a control holds for its items.
+using System.Collections.ObjectModel;
+
+namespace DevExpress.XtraEditors.Repository
+{
+    public class RepositoryItemCollection : Collection<RepositoryItem>
+    {
+    }
+}

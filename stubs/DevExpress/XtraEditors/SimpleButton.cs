@@ -1,0 +1,16 @@
+// Stand-in for DevExpress.XtraEditors.SimpleButton (no registry serves DevExpress): a WinForms
+// Button with its image options.
+using System.Windows.Forms;
+
+namespace DevExpress.XtraEditors
+{
+    public class SimpleButton : Button
+    {
+        public SimpleButton()
+        {
+            ImageOptions = new SimpleButtonImageOptions(this);
+        }
+
+        public SimpleButtonImageOptions ImageOptions { get; }
+    }
+}

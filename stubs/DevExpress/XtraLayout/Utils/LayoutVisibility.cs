@@ -1,0 +1,11 @@
+// Stand-in for DevExpress.XtraLayout.Utils.LayoutVisibility (no registry serves DevExpress).
+namespace DevExpress.XtraLayout.Utils
+{
+    public enum LayoutVisibility
+    {
+        Always = 0,
+        Never = 1,
+        OnlyInCustomization = 2,
+        OnlyInRuntime = 3,
+    }
+}
