@@ -1,4 +1,4 @@
-using Nortavex.Localization;
+using Nortavex;
 
 namespace Nortavex.Connectivity.Calendar.AppointmentImporter
 {

@@ -5,7 +5,7 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using iCal;
 using Nortavex.Diagnostics.Extensions;
-using Nortavex.Localization;
+using Nortavex;
 using Nortavex.Connectivity.Calendar.Importer;
 
 namespace Nortavex.Connectivity.Calendar.AppointmentImporter
