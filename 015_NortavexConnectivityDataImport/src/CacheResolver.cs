@@ -2,7 +2,7 @@ using System;
 using System.Linq;
 using System.Collections.Generic;
 using System.Xml.Linq;
-using Nortavex.Business.Constants.Products.Objects;
+using static Nortavex.Business.Constants.Products.Objects;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
@@ -102,7 +102,7 @@ namespace Nortavex.Connectivity.DataImport
 		/// <exception cref="ArgumentException">Throws exception if more then one goods are found as exect match for the value to be resolved</exception>
 		protected long LookupIdInCache(BusinessItem bItem, PropertyInfo prop, string format, string value)
 		{
-			IEnumerable<CacheLookupMatch> matches = bItem.Portal.Cache.LookupItemIDs(prop.BrowseGUID, value, format);
+			IEnumerable<CacheLookupMatch> matches = bItem.Portal.Cache.LookupItemIDs(prop.BrowseGUID, value, format, "", false);
 
 			// A single exact match wins over any number of partial matches; two or more exact
 			// matches are ambiguous and throw.

@@ -56,7 +56,7 @@ namespace Nortavex.Connectivity.DataImport
             {
                 // Filters follow the order of the key fields, so values must line up with m_Fields
                 // index by index; extra fields beyond values are not filtered.
-                m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns[m_Fields[i]].Index, OblaTec.BW2Browser.Tools.FilterOperator.Equal, values[i]);
+                m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns.get_Column(m_Fields[i]).Index, OblaTec.BW2Browser.Tools.FilterOperator.equal, values[i]);
             }
 
             m_ExistingItemsTable.Filters.Filter();
@@ -130,7 +130,7 @@ namespace Nortavex.Connectivity.DataImport
             m_ExistingItemsTable = m_Portal.GetTableNoCacheUpdate(sql);
             // The GUID column stays empty for loaded rows, so ResolveID returns an empty GUID for
             // existing codes.
-            m_ExistingItemsTable.Columns.Add("Item_GUID", DataTypeEnum.ftString);
+            m_ExistingItemsTable.Columns.Add("Item_GUID", DataTypeEnum.tString);
 
             m_ChangeList.Clear();
         }
@@ -151,14 +151,14 @@ namespace Nortavex.Connectivity.DataImport
         {
             string name = "";
             // Filters on both the item ID and the code type, so one code is returned per type.
-            m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns["Dimension_ID"].Index, OblaTec.BW2Browser.Tools.FilterOperator.Equal, id);
-            m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns["Dimension_BOID"].Index, OblaTec.BW2Browser.Tools.FilterOperator.Equal, boid);
+            m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns.get_Column("Dimension_ID").Index, OblaTec.BW2Browser.Tools.FilterOperator.equal, id);
+            m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns.get_Column("Dimension_BOID").Index, OblaTec.BW2Browser.Tools.FilterOperator.equal, boid);
             m_ExistingItemsTable.Filters.Filter();
 
             if (m_ExistingItemsTable.RowCount > 0)
             {
                 // Returns an empty string when no row matches.
-                name = (string)m_ExistingItemsTable.GetValue(0, m_ExistingItemsTable.Columns["Dimension_Code"].Index);
+                name = (string)m_ExistingItemsTable.GetValue(0, m_ExistingItemsTable.Columns.get_Column("Dimension_Code").Index);
             }
 
             m_ExistingItemsTable.Filters.Clear();

@@ -1,15 +1,7 @@
 using System;
 using System.Xml.Linq;
-using Nortavex.Connectivity.DataImport.DataImportService;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Connectivity.DataImport.Xml;
-using Nortavex.Shared;
-using Nortavex.Connectivity.XmlExtensions.Projects;
-using Nortavex.BW2Client.IO;
 using OblaTec.BW2Global;
-using OblaTec.BW2Global.IO;
-using Nortavex.Connectivity.DataImport.Common;
-using OblaTec.BW2Global.Webpage;
 
 namespace Nortavex.Connectivity.DataImport
 {

@@ -5,17 +5,6 @@ namespace Nortavex.Connectivity.DataImport
     using System.Linq;
     using System.Xml.Linq;
     using Nortavex.BW2Client.Extensions;
-    using BW2.Core.BusinessSuite;
-    using Nortavex.Shared.Classes;
-    using BW2.Client.Framework;
-	using BW2.Global.Domain;
-	using Nortavex.Connectivity.DataImport.Global.Domain;
-	using BW2.Client.Business.Services;
-	using BW2.Client.Business.Contracts;
-	using BW2.Client.Applications.Application;
-	using BW2.Client.Servicelayer;
-	using BW2.Global.Domain.Services;
-	using BW2.Foundation.BundleTransport;
 	
     public class ConstructionProjectCSVConversion : CSVConversion
     {

@@ -67,7 +67,7 @@ namespace Nortavex.Connectivity.DataImport
             {
                 if(!String.IsNullOrEmpty(values[i]))
                 {
-                    m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns[m_Fields[i]].Index, OblaTec.BW2Browser.Tools.FilterOperator.Equal, values[i]);
+                    m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns.get_Column(m_Fields[i]).Index, OblaTec.BW2Browser.Tools.FilterOperator.equal, values[i]);
                 }
             }
             m_ExistingItemsTable.Filters.Filter();

@@ -1,7 +1,6 @@
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Runtime;
 
 namespace Nortavex.Connectivity.DataImport
 {
@@ -78,7 +77,7 @@ namespace Nortavex.Connectivity.DataImport
 
             // OK is set only if an inner editor supplied the XML; otherwise the dialog does not
             // close with OK and the caller ignores it.
-            if (sender.Name == "btnOk" && e.Name == ControlEventArg.ControlEventNameCode.Click.ToString())
+            if (sender.Name == "btnOk" && e.Name == "Click")
             {
                 if (DashBoardControl != null)
                 {
@@ -99,7 +98,7 @@ namespace Nortavex.Connectivity.DataImport
             {
                 if (Host != null)
                 {
-                    return Host.get_Control("EditorDashBoard") as DashBoardHost;
+                    return Host["EditorDashBoard"] as DashBoardHost;
                 }
                 else
                 {

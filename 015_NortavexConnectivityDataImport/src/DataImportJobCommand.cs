@@ -9,7 +9,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
-using Nortavex.Business.Constants.Common;
+using static Nortavex.Business.Constants.Common;
 
 namespace Nortavex.Connectivity.DataImport
 {
@@ -67,17 +67,17 @@ namespace Nortavex.Connectivity.DataImport
 				// rather than Complete.
 				if (this.IsRescheduled)
 				{
-					this.Status = ResultCode.Rescheduled;
+					this.Status = ResultCode.Scheduled;
 				}
 				else
 				{
-					this.Status = ResultCode.Complete;
+					this.Status = ResultCode.Completed;
 				}
 			}
 			catch (BW2CancelledException)
 			{
 				ts.TraceEvent(TraceEventType.Warning, 1, "Unified import with Exchange has been cancelled");
-				this.Status = ResultCode.Cancelled;
+				this.Status = ResultCode.Interrupted;
 			}
 			catch (Exception ex)
 			{

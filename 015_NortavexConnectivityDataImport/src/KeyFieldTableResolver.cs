@@ -70,7 +70,7 @@ namespace Nortavex.Connectivity.DataImport
 				{
 					// Values pair with m_Fields by position, and the table filters are shared
 					// state that must be cleared before the method returns.
-					m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns[m_Fields[i]].Index, FilterOperator.Equal, values[i], false, false);
+					m_ExistingItemsTable.Filters.Add(m_ExistingItemsTable.Columns.get_Column(m_Fields[i]).Index, FilterOperator.equal, values[i], false, false);
 				}
 
 				m_ExistingItemsTable.Filters.Filter();
@@ -96,8 +96,8 @@ namespace Nortavex.Connectivity.DataImport
 
 			// We should not be here if the table has less than 1 row
 			long id = Convert.ToInt64(m_ExistingItemsTable.GetValue(row, 0));
-			long boid = (m_ExistingItemsTable.Columns.Exists("Item_BOID")) ? Convert.ToInt64(m_ExistingItemsTable.GetValue(row, "Item_BOID")) : 0;
-			string guid = (m_ExistingItemsTable.Columns.Exists("Item_Guid")) ? Convert.ToString(m_ExistingItemsTable.GetValue(row, "Item_Guid")) : null;
+			long boid = (m_ExistingItemsTable.Columns["Item_BOID"]) ? Convert.ToInt64(m_ExistingItemsTable.GetValue(row, "Item_BOID")) : 0;
+			string guid = (m_ExistingItemsTable.Columns["Item_Guid"]) ? Convert.ToString(m_ExistingItemsTable.GetValue(row, "Item_Guid")) : null;
 
 			// If it has been updated, we mark this by setting the change flag to true
 			if (m_ChangeList.Contains(id))
@@ -169,12 +169,12 @@ namespace Nortavex.Connectivity.DataImport
 			// The id column is always the first in the table.
 			m_ExistingItemsTable.SetValue(row, 0, id);
 
-			if (m_ExistingItemsTable.Columns.Exists("Item_Guid"))
+			if (m_ExistingItemsTable.Columns["Item_Guid"])
 			{
 				m_ExistingItemsTable.SetValue(row, "Item_Guid", guid);
 			}
 
-			if (m_ExistingItemsTable.Columns.Exists("Item_BOID"))
+			if (m_ExistingItemsTable.Columns["Item_BOID"])
 			{
 				m_ExistingItemsTable.SetValue(row, "Item_BOID", boid);
 			}

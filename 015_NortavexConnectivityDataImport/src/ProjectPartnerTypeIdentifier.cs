@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
-using OblaTec.BW2Browser.Portal;
+using OblaTec.BW2Browser;
 
 namespace Nortavex.Connectivity.DataImport
 {

@@ -54,7 +54,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop
                 s.AddSelect("activestate", sb.ToString());
                 // The insert and its reselect run only when the first select returned nothing, all
                 // inside one committed transaction.
-                s.AddIf(DBCondition.IsNull, "activestate");
+                s.AddIf(DBCondition.Empty, "activestate");
                 s.AddSQL("INSERT INTO terpShopDataExchange (ShopDataExchange_EShopConnector_ID, ShopDataExchange_ObjectType) VALUES(@1, @2)", connectorId, objectType);
                 s.AddSelect("insertedstate", sb.ToString());
                 s.AddEndIf();

@@ -24,7 +24,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop
             {
                 if (this.Host == null)
                     return null;
-                return this.Host.Control(DataExchangeRecordsTreeGridName) as TreeGrid;
+                return this.Host[DataExchangeRecordsTreeGridName] as TreeGrid;
             }
         }
 

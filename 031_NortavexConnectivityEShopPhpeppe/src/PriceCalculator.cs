@@ -5,7 +5,6 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop
     using System;
     using System.Collections.Generic;
 
-    using Resources;
 
     #endregion
 

@@ -6,7 +6,6 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop
     using System.Collections.Generic;
     using System.Linq;
 
-    using Resources;
 
     #endregion
 

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Diagnostics.CodeAnalysis;
-using OblaTec.BusinessSuite;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.Common
 {

@@ -1,7 +1,5 @@
 using System;
 using System.Diagnostics.CodeAnalysis;
-using OblaTec.BW2Browser.Documents;
-using Nortavex.FileAndDirectory;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.Documents
 {

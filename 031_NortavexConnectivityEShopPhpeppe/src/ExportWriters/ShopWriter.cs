@@ -3,11 +3,8 @@ using System.Diagnostics;
 using System.Diagnostics.CodeAnalysis;
 using System.IO;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Documents;
-using NortaVex.GlobalUtilities;
 using Nortavex.Connectivity.EShop.PhpepperShop;
 using Nortavex.Connectivity.EShop.PhpepperShop.Connection;
-using Nortavex.FileAndDirectory;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.ExportWriters
 {

@@ -1,4 +1,3 @@
-using Nortavex.Controls;
 using LumenWorks.Framework.IO.Csv;
 using System.Diagnostics;
 using System.IO;

@@ -1,7 +1,6 @@
 using System.Diagnostics;
 using System.IO;
 using OblaTec.BW2Browser;
-using OblaTec.BusinessSuite.EShopConnector;
 using Nortavex.Diagnostics;
 
 #pragma warning disable 618

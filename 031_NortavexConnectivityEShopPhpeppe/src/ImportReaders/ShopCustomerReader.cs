@@ -1,5 +1,3 @@
-using OblaTec.BusinessSuite.EShopConnector;
-using Nortavex.Controls;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.ImportReaders
 {

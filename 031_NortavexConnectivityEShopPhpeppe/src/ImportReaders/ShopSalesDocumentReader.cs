@@ -1,6 +1,4 @@
 using System.Xml.Linq;
-using OblaTec.BusinessSuite.EShopConnector;
-using Nortavex.Controls;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.ImportReaders
 {

@@ -3,7 +3,6 @@ using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Xml.Linq;
-using Nortavex.Controls;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.ImportReaders
 {

@@ -2,9 +2,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
 {
     using System.Collections.Generic;
     using System.Linq;
-    using Nortavex.Connectivity.EShop.PhpepperShop.DebtorPriceList;
     using Nortavex.Connectivity.EShop.PhpepperShop.Documents;
-    using Nortavex.Connectivity.EShop.PhpepperShop.ProductOptions;
     using Nortavex.Connectivity.EShop.PhpepperShop.StockQuantities;
 
     /// <summary>

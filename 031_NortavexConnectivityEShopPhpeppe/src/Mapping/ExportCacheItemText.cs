@@ -3,9 +3,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
     using System;
     using System.Collections.Generic;
     using System.Xml.Linq;
-    using Nortavex.Controls;
     using Nortavex.Diagnostics.Extensions;
-    using Nortavex.Globalization;
     using OblaTec.BW2Browser.Tools;
     /// <summary>
     /// Maps an ID column of the source table onto the cached item's text, formatted with the

@@ -4,9 +4,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
     using System.Xml.Linq;
     using OblaTec.BW2Browser.Tools;
     using Nortavex.BW2Client.Extensions;
-    using Nortavex.Controls;
     using Nortavex.Diagnostics.Extensions;
-    using Nortavex.Globalization;
     /// <summary>
     /// Writes a fixed configured value to a shop property on every row.
     /// </summary>

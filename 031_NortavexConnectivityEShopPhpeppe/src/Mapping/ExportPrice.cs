@@ -6,9 +6,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
     using System.Xml.Linq;
     using OblaTec.BW2Browser.Tools;
     using Nortavex.BW2Client.Extensions;
-    using Nortavex.Controls;
     using Nortavex.Diagnostics.Extensions;
-    using Nortavex.Globalization;
 
     /// <summary>
     /// Exports either the normal price or, when both special-offer fields are configured, the first

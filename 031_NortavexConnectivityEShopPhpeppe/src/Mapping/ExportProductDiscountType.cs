@@ -5,7 +5,6 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
     using System.Xml.Linq;
     using OblaTec.BW2Browser.Tools;
     using Nortavex.Diagnostics.Extensions;
-    using Nortavex.Globalization;
 
     /// <summary>
     /// Exports whether a discount applies to a single article or to an article discount group, with

@@ -4,8 +4,6 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
     using System.Collections.Generic;
     using System.Xml.Linq;
     using OblaTec.BW2Browser.Tools;
-    using Nortavex.Controls;
-    using Nortavex.Globalization;
 
     /// <summary>
     /// Exports a product group as the short cache text of the group id in the configured source

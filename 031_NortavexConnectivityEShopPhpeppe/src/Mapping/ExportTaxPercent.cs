@@ -6,7 +6,6 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
     using System.Xml.Linq;
     using OblaTec.BW2Browser.Tools;
     using Nortavex.BW2Client.Extensions;
-    using Nortavex.Globalization;
 
     /// <summary>
     /// Exports the tax percent read from the cached tax code item.

@@ -2,8 +2,6 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
 {
     using System.Xml.Linq;
     using OblaTec.BW2Browser.BusinessObjects;
-    using Nortavex.Controls;
-    using Nortavex.Globalization;
 
     /// <summary>
     /// Writes a fixed configured value into a business-item property on import.

@@ -70,7 +70,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
 
                 switch (dataType)
                 {
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.DateTime:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tDate:
 
                         // Zero dates such as "0000-00-00" mean no date and leave the property
                         // unchanged. Matching is exact, so any other all-zero form goes on to
@@ -92,7 +92,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
 
                         break;
 
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.Currency:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal:
 
                         decimal Decimal;
 
@@ -108,7 +108,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
 
                         break;
 
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.Integer:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tInteger:
 
                         int Integer;
 
@@ -121,7 +121,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
 
                         break;
 
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.Logical:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean:
 
                         bool logical;
 

@@ -70,7 +70,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
                 // Each member of the business object group is searched in turn, and the first
                 // nonzero id wins. When several members share a code, member order decides which
                 // record is used.
-                foreach (BusinessObjectInfo boInfo in Portal.ConfigurationInfo.BusinessObjectGroupInfos["ccb2daa1-c3e0-49d6-8123-31a97c087e96"].Members)
+                foreach (BusinessObjectInfo boInfo in Portal.ConfigurationInfo.BusinessObjectGroupInfos["ccb2daa1-c3e0-49d6-8123-31a97c087e96"].Members())
                 {
                     productId = Portal.Cache.get_LookupItemID(boInfo.GUID, productCode, "[{Product_Code}]", true);
 

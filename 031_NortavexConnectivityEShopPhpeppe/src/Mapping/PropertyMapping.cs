@@ -1,8 +1,5 @@
 using System.Xml.Linq;
 using OblaTec.BW2Browser;
-using Nortavex.OblaTec.BW2Browser.BusinessObjects.Filter;
-using Nortavex.Connectivity.EShop.PhpepperShop.MappingValues;
-using Nortavex.Connectivity.EShop.Properties;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
 {

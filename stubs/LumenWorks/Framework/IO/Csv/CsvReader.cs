@@ -55,6 +55,25 @@ namespace LumenWorks.Framework.IO.Csv
 			}
 		}
 
+		/// <summary>The value of the named field (a header name) in the current record.</summary>
+		public string this[string field]
+		{
+			get
+			{
+				int index = GetFieldIndex(field);
+				if (index < 0)
+					throw new ArgumentException($"'{field}' is not a field header.", nameof(field));
+				return this[index];
+			}
+		}
+
+		/// <summary>The index of the named header, or -1 when there is no such header.</summary>
+		public int GetFieldIndex(string header)
+		{
+			Start();
+			return hasHeaders ? Array.IndexOf(headers, header) : -1;
+		}
+
 		public string[] GetFieldHeaders()
 		{
 			Start();
