@@ -2,8 +2,8 @@ using System;
 using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
-using OblaTec.BW2Browser.Forms.RoleProtector;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+using static OblaTec.BW2Browser.Forms.RoleProtector;
 using OblaTec.BW2Browser.Tools;
 
 namespace Nortavex.Controls.Pivot {
@@ -145,14 +145,14 @@ namespace Nortavex.Controls.Pivot {
 				if (excelExportGuid != string.Empty) {
 					cubeId = _portal.GetItemIDbyGUID(excelExportGuid);
 				} else {
-					cubeId = _portal.Cache.GetLookupItemID("3bee0d0c-a81a-4841-8bd6-7164f808705c", cubeName);
+					cubeId = System.Linq.Enumerable.FirstOrDefault(_portal.Cache.LookupItemIDs("3bee0d0c-a81a-4841-8bd6-7164f808705c", cubeName, "Short", string.Empty, true))?.ID ?? 0;
 				}
 				if (cubeId != 0) {
 					// A locked cube is being rebuilt, so opening it is refused with an exception.
 					if (_portal.IsLocked(cubeId)) {
 						throw new BW2ItemIsLockedException();
 					}
-					return (Cube)OpenItem(cubeId, cubesFolderID, BusinessItem.OpenStyle.ReadOnly);
+					return (Cube)OpenItem(cubeId, cubesFolderID, BusinessItem.OpenStyle.OpenReadOnly);
 				}
 			} catch {
 				throw;
@@ -162,15 +162,15 @@ namespace Nortavex.Controls.Pivot {
 			return null;
 		}
 
-		private BusinessItem OpenItem(long id, long boid = 0, BusinessItem.OpenStyle openStyle = BusinessItem.OpenStyle.Open) {
+		private BusinessItem OpenItem(long id, long boid = 0, BusinessItem.OpenStyle openStyle = BusinessItem.OpenStyle.Normal) {
 			if (_businessItem == null) {
 				return null;
 			}
 			// Non-read-only opens are downgraded to read-only when the user's protection level is
 			// below Edit.
-			if (openStyle != BusinessItem.OpenStyle.ReadOnly) {
-				if (_getProtectionLevelFunc.Invoke() < ProtectionLevel.Edit) {
-					openStyle = BusinessItem.OpenStyle.ReadOnly;
+			if (openStyle != BusinessItem.OpenStyle.OpenReadOnly) {
+				if (_getProtectionLevelFunc.Invoke() < ProtectionLevel.ReadWrite) {
+					openStyle = BusinessItem.OpenStyle.OpenReadOnly;
 				}
 			}
 			return _businessItem.OpenItem(id, boid, openStyle);

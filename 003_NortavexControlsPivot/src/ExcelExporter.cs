@@ -89,7 +89,7 @@ namespace Nortavex.Controls.Pivot
 		private void AddChart(Workbook workbook, Workbook.Sheet olapSheet)
 		{
 			var chart = workbook.Application.AddChart();
-			chart.SetData(olapSheet, Chart.PlotBy.Row);
+			chart.SetData(olapSheet, Chart.PlotBy.Rows);
 			chart.InsertChart(translationService.GetTranslationByKey("BW2ExcelChartSheetName"));
 		}
 

@@ -11,12 +11,13 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Forms;
-using OblaTec.BW2Browser.Forms.RoleProtector;
+using static OblaTec.BW2Browser.Forms.RoleProtector;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Controls.Pivot.Helpers;
-using Nortavex.Controls.Pivot.Providers;
+// (no part holds Nortavex.Controls.Pivot.Providers or Nortavex.Shared.Domain; nothing of them is used here)
+// using Nortavex.Controls.Pivot.Providers;
 using Nortavex.Controls.Pivot.PivotGrid;
-using Nortavex.Shared.Domain;
+// using Nortavex.Shared.Domain;
 
 namespace Nortavex.Controls.Pivot
 {
@@ -108,7 +109,7 @@ namespace Nortavex.Controls.Pivot
         {
             try
             {
-                _toolBar.Cell[0].Clear();
+                _toolBar.get_Cell(0).Clear();
                 MenuItem menuItem = MenuItem;
                 menuItem.Clear();
                 menuItem.Add(EXCEL_EXPORT_MENY_KEY, "GridExcelExport", EXCEL_EXPORT_MENY_KEY, "TTTGridExcelExport");
@@ -122,7 +123,7 @@ namespace Nortavex.Controls.Pivot
 
                 // OLAP inserts
                 TryAddCubeRefresh(menuItem);
-                _toolBar.Add(menuItem[EXCEL_EXPORT_MENY_KEY]);
+                _toolBar.Add(menuItem.get_Item(EXCEL_EXPORT_MENY_KEY));
                 _toolBar.Refresh();
 
             }
@@ -223,7 +224,7 @@ namespace Nortavex.Controls.Pivot
             FilterToolbar = (FilterToolbar)Application.Controls.CreateInstance("FilterToolbar", this);
             FilterToolbar.Visible = false;
             FilterToolbar.IgnoreRefresh = true;
-            FilterToolbar.BorderStyle = ToolBarBorderStyle.Flat;
+            FilterToolbar.BorderStyle = ToolBarBorderStyle.None;
             FilterToolbar.Size = new Size(0, Application.CurrentStyle.Metrics.BarHeight);
 
             FilterToolbar.SelectedFilterChanged += FilterToolbarOnSelectedFilterChanged;
@@ -243,7 +244,7 @@ namespace Nortavex.Controls.Pivot
         {
             _toolBar = (ToolBar)Application.Controls.CreateInstance("ToolBar", this);
             _toolBar.IgnoreRefresh = true;
-            _toolBar.BorderStyle = ToolBarBorderStyle.Flat;
+            _toolBar.BorderStyle = ToolBarBorderStyle.None;
             _toolBar.Size = new Size(0, Application.CurrentStyle.Metrics.BarHeight);
             _toolBar.Visible = true;
             _toolBar.Resize += ToolbarOnResize;
@@ -384,18 +385,18 @@ namespace Nortavex.Controls.Pivot
                 return;
             }
 
-            _toolBar.Add(menuItem[REFRESH_MENU_KEY]);
+            _toolBar.Add(menuItem.get_Item(REFRESH_MENU_KEY));
             string lastRefreshCaptionKey;
             string lastRefreshToolTipKey;
             _cubeProvider.GetLastRefreshCaptions(out lastRefreshCaptionKey, out lastRefreshToolTipKey);
 
-            if (MenuItem.KeyExists(OLAD_REFRESH_CAPTION_MENU_KEY))
+            if (MenuItem.get_KeyExists(OLAD_REFRESH_CAPTION_MENU_KEY))
             {
-                MenuItem[OLAD_REFRESH_CAPTION_MENU_KEY].Remove();
+                MenuItem.get_Item(OLAD_REFRESH_CAPTION_MENU_KEY).Remove();
             }
 
             var cubeLastRefreshCaption = GetCaptionByKey(lastRefreshCaptionKey);
-            if (_toolBar.Exists(OLAD_REFRESH_CAPTION_MENU_KEY) == false)
+            if (_toolBar.get_Exists(OLAD_REFRESH_CAPTION_MENU_KEY) == false)
             {
                 var width = GetTextWidth(cubeLastRefreshCaption);
                 _toolBar.Add(OLAD_REFRESH_CAPTION_MENU_KEY, width, lastRefreshCaptionKey, lastRefreshToolTipKey);
@@ -435,7 +436,7 @@ namespace Nortavex.Controls.Pivot
             string lastRefreshToolTipKey;
             string lastRefreshCaptionKey;
             _cubeProvider.GetLastRefreshCaptions(out lastRefreshCaptionKey, out lastRefreshToolTipKey);
-            if (!_toolBar.Exists(OLAD_REFRESH_CAPTION_MENU_KEY))
+            if (!_toolBar.get_Exists(OLAD_REFRESH_CAPTION_MENU_KEY))
             {
                 return;
             }
@@ -843,7 +844,7 @@ namespace Nortavex.Controls.Pivot
             catch (BW2ItemIsLockedException)
             {
                 Container.Host.BusinessItem.ShowInformation<IInteractive>("CubeIsRebuildError", "Prime");
-                Container.Host.BusinessItem.Portal.Trace.Log("The cube is in a locked state due cube is updated.");
+                Container.Host.BusinessItem.Portal.Trace.Log("The cube is in a locked state due cube is updated.", this);
                 throw;
             }
         }
@@ -1026,8 +1027,8 @@ namespace Nortavex.Controls.Pivot
 
             public string FilterIDColumn
             {
-                get { return Argument["FilterIDColumn"].ToString(); }
-                set { Argument["FilterIDColumn"] = value; }
+                get { return this["FilterIDColumn"].ToString(); }
+                set { this["FilterIDColumn"] = value; }
             }
         }
 
@@ -1039,8 +1040,8 @@ namespace Nortavex.Controls.Pivot
 
             public string FilterKeys
             {
-                get { return Argument["FilterKeys"].ToString(); }
-                set { Argument["FilterKeys"] = value; }
+                get { return this["FilterKeys"].ToString(); }
+                set { this["FilterKeys"] = value; }
             }
         }
 
@@ -1056,14 +1057,14 @@ namespace Nortavex.Controls.Pivot
             /// </summary>
             public bool IsFilterMatching
             {
-                get { return Boolean.Parse(Argument["IsFilterMatching"].ToString()); }
-                set { Argument["IsFilterMatching"] = value; }
+                get { return Boolean.Parse(this["IsFilterMatching"].ToString()); }
+                set { this["IsFilterMatching"] = value; }
             }
 
             public string Key
             {
-                get { return Argument["Key"].ToString(); }
-                set { Argument["Key"] = value; }
+                get { return this["Key"].ToString(); }
+                set { this["Key"] = value; }
             }
         }
 
@@ -1075,8 +1076,8 @@ namespace Nortavex.Controls.Pivot
 
             public string FilterWizardKey
             {
-                get { return Argument["FilterWizardKey"].ToString(); }
-                set { Argument["FilterWizardKey"] = value; }
+                get { return this["FilterWizardKey"].ToString(); }
+                set { this["FilterWizardKey"] = value; }
             }
         }
 
@@ -1088,8 +1089,8 @@ namespace Nortavex.Controls.Pivot
 
             public string SqlStatement
             {
-                get { return Argument["SqlStatement"].ToString(); }
-                set { Argument["SqlStatement"] = value; }
+                get { return this["SqlStatement"].ToString(); }
+                set { this["SqlStatement"] = value; }
             }
         }
 
@@ -1104,20 +1105,20 @@ namespace Nortavex.Controls.Pivot
             /// </summary>
             public string BrowseGuid
             {
-                get { return Argument["BrowseGuid"]?.ToString(); }
-                set { Argument["BrowseGuid"] = value; }
+                get { return this["BrowseGuid"]?.ToString(); }
+                set { this["BrowseGuid"] = value; }
             }
 
             public string Caption
             {
-                get { return Argument["Caption"].ToString();}
-                set { Argument["Caption"] = value; }
+                get { return this["Caption"].ToString();}
+                set { this["Caption"] = value; }
             }
 
             public System.Collections.Generic.HashSet<object> Items
             {
-                get { return (System.Collections.Generic.HashSet<object>) Argument["Items"]; }
-                set { Argument["Items"] = value; }
+                get { return (System.Collections.Generic.HashSet<object>) this["Items"]; }
+                set { this["Items"] = value; }
             }
         }
     }

@@ -6,7 +6,8 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Forms;
-using OblaTec.BW2Browser.Singletons;
+// (017 has no OblaTec.BW2Browser.Singletons namespace; nothing of it is used here)
+// using OblaTec.BW2Browser.Singletons;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Controls.Pivot.Extensions;
 using Nortavex.Controls.Pivot.PivotGrid;
@@ -109,19 +110,19 @@ namespace Nortavex.Controls.Pivot.Helpers
                     var translatedFieldName = fieldName;
                     var format = setting.TranslationFormat.ToString();
 
-                    if (table.Columns.Exists(translationColumnName))
+                    if (table.Columns[translationColumnName])
                     {
                         // An unrelated column of that name is rebuilt as a related column; an
                         // existing related column is only translated again and its children are
                         // updated.
-                        if (!table.Columns[translationColumnName].IsRelated)
+                        if (!table.Columns.get_Column(translationColumnName).IsRelated)
                         {
-                            table.Columns.RefreshRelated(translationColumnName, fieldName, table.Columns[translationColumnName].Index, format, translatedFieldName, portal);
+                            table.Columns.RefreshRelated(translationColumnName, fieldName, table.Columns.get_Column(translationColumnName).Index, format, translatedFieldName, portal);
                         }
                         else
                         {
-                            table.Columns[translationColumnName].Translate(format, translatedFieldName, "");
-                            table.Columns.UpdateChildren(table.Columns[translationColumnName].Index, fieldName, table.Columns.Count - 1);   //remove 1 to update all columns after index for the dll
+                            table.Columns.get_Column(translationColumnName).Translate(format, translatedFieldName, "");
+                            table.Columns.UpdateChildren(table.Columns.get_Column(translationColumnName).Index, fieldName, table.Columns.Count - 1);   //remove 1 to update all columns after index for the dll
                         }
                     }
                     else

@@ -84,7 +84,7 @@ namespace Nortavex.Controls.Pivot.PivotGrid
             InitializeHelper.InitAll(_pivotGridControl, _colorHelper);
 
             // Контроллы в контейнер контроллы
-            ContainerControl.Controls.AddRange(new Control[]
+            ContainerControl.Controls.AddRange(new System.Windows.Forms.Control[]
             {
                 _pivotGridControl,
             });

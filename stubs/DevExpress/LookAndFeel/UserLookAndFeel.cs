@@ -8,5 +8,7 @@ namespace DevExpress.LookAndFeel
         public bool UseDefaultLookAndFeel { get; set; } = true;
 
         public LookAndFeelStyle Style { get; set; } = LookAndFeelStyle.Skin;
+
+        public string SkinName { get; set; }
     }
 }

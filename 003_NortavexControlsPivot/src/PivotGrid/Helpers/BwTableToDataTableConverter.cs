@@ -32,57 +32,57 @@ namespace Nortavex.Controls.Pivot.PivotGrid.Helpers
         {
             if (type == typeof(Int64))
             {
-                return DataTypeEnum.Int64;
+                return DataTypeEnum.tLong;
             }
 
             if (type == typeof(Int32))
             {
-                return DataTypeEnum.Int32;
+                return DataTypeEnum.tInteger;
             }
 
             if (type == typeof(Int16))
             {
-                return DataTypeEnum.Int16;
+                return DataTypeEnum.tShort;
             }
 
             if (type == typeof(Byte))
             {
-                return DataTypeEnum.Byte;
+                return DataTypeEnum.tByte;
             }
 
             if (type == typeof(Boolean))
             {
-                return DataTypeEnum.Boolean;
+                return DataTypeEnum.tBoolean;
             }
 
             if (type == typeof(Double))
             {
-                return DataTypeEnum.Double;
+                return DataTypeEnum.tDouble;
             }
 
             if (type == typeof(Decimal))
             {
-                return DataTypeEnum.Decimal;
+                return DataTypeEnum.tDecimal;
             }
 
             if (type == typeof(DateTime))
             {
-                return DataTypeEnum.DateTime;
+                return DataTypeEnum.tDate;
             }
 
             if (type == typeof(String))
             {
-                return DataTypeEnum.String;
+                return DataTypeEnum.tString;
             }
 
             if (type == typeof(byte[]))
             {
-                return DataTypeEnum.Blob;
+                return DataTypeEnum.tByteArray;
             }
 
             if (type == typeof(Guid))
             {
-                return DataTypeEnum.Guid;
+                return DataTypeEnum.tUniqueID;
             }
 
             throw new ArgumentOutOfRangeException("type");
@@ -92,27 +92,27 @@ namespace Nortavex.Controls.Pivot.PivotGrid.Helpers
         {
             switch (dataTypeEnum)
             {
-                case DataTypeEnum.Int64:
+                case DataTypeEnum.tLong:
                     return typeof(Int64);
-                case DataTypeEnum.Int32:
+                case DataTypeEnum.tInteger:
                     return typeof(Int32);
-                case DataTypeEnum.Int16:
+                case DataTypeEnum.tShort:
                     return typeof(Int16);
-                case DataTypeEnum.Byte:
+                case DataTypeEnum.tByte:
                     return typeof(Byte);
-                case DataTypeEnum.Boolean:
+                case DataTypeEnum.tBoolean:
                     return typeof(Boolean);
-                case DataTypeEnum.Double:
+                case DataTypeEnum.tDouble:
                     return typeof(Double);
-                case DataTypeEnum.Decimal:
+                case DataTypeEnum.tDecimal:
                     return typeof(Decimal);
-                case DataTypeEnum.DateTime:
+                case DataTypeEnum.tDate:
                     return typeof(DateTime);
-                case DataTypeEnum.String:
+                case DataTypeEnum.tString:
                     return typeof(String);
-                case DataTypeEnum.Blob:
+                case DataTypeEnum.tByteArray:
                     return typeof(byte[]);
-                case DataTypeEnum.Guid:
+                case DataTypeEnum.tUniqueID:
                     return typeof(Guid);
                 default:
                     throw new ArgumentOutOfRangeException();
@@ -187,7 +187,7 @@ namespace Nortavex.Controls.Pivot.PivotGrid.Helpers
         {
             for (var i = 0; i < table.Columns.Count; i++)
             {
-                Column column = table.Columns[i];
+                Column column = table.Columns.get_Column(i);
                 var dataType = column.DataType;
 
                 SpecialFormatter specialFormatter;
@@ -217,7 +217,7 @@ namespace Nortavex.Controls.Pivot.PivotGrid.Helpers
                 var row = dataTable.NewRow();
                 for (var i = 0; i < table.Columns.Count; i++)
                 {
-                    Column column = table.Columns[i];
+                    Column column = table.Columns.get_Column(i);
 
                     var val = table.GetValue(j, i);
 

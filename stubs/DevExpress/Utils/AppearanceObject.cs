@@ -1,0 +1,17 @@
+// Stand-in for DevExpress.Utils.AppearanceObject (no registry serves DevExpress): colours an
+// element is painted with; a colour counts only when its Use flag in Options is set.
+using System.Drawing;
+
+namespace DevExpress.Utils
+{
+    public class AppearanceObject
+    {
+        public Color BackColor { get; set; }
+
+        public Color BorderColor { get; set; }
+
+        public Color ForeColor { get; set; }
+
+        public AppearanceOptions Options { get; } = new AppearanceOptions();
+    }
+}

@@ -1,0 +1,48 @@
+// Stand-in for DevExpress.Utils.Menu.DXMenuItem (no registry serves DevExpress): one entry of a
+// popup menu; the stand-in controls show it as a WinForms ToolStripMenuItem.
+using System;
+using System.Drawing;
+
+namespace DevExpress.Utils.Menu
+{
+    public class DXMenuItem
+    {
+        public DXMenuItem()
+        {
+        }
+
+        public DXMenuItem(string caption)
+        {
+            Caption = caption;
+        }
+
+        public DXMenuItem(string caption, EventHandler click)
+            : this(caption)
+        {
+            if (click != null)
+            {
+                Click += click;
+            }
+        }
+
+        public event EventHandler Click;
+
+        public string Caption { get; set; }
+
+        public object Tag { get; set; }
+
+        public bool BeginGroup { get; set; }
+
+        public Image Image { get; set; }
+
+        public bool Visible { get; set; } = true;
+
+        public bool CloseMenuOnClick { get; set; } = true;
+
+        /// <summary>Raises Click, as a click on the shown menu entry does.</summary>
+        public void PerformClick()
+        {
+            Click?.Invoke(this, EventArgs.Empty);
+        }
+    }
+}

@@ -1,0 +1,43 @@
+// Stand-in for DevExpress.Utils.Menu.DXPopupMenu (no registry serves DevExpress): the root of a
+// context menu; ToContextMenuStrip builds the WinForms menu that is shown.
+using System.Windows.Forms;
+
+namespace DevExpress.Utils.Menu
+{
+    public class DXPopupMenu : DXSubMenuItem
+    {
+        public ContextMenuStrip ToContextMenuStrip()
+        {
+            var strip = new ContextMenuStrip();
+            AddItems(strip.Items, Items);
+            return strip;
+        }
+
+        private static void AddItems(ToolStripItemCollection target, DXMenuItemCollection items)
+        {
+            foreach (var item in items)
+            {
+                if (!item.Visible)
+                {
+                    continue;
+                }
+
+                if (item.BeginGroup && target.Count > 0)
+                {
+                    target.Add(new ToolStripSeparator());
+                }
+
+                var menuItem = new ToolStripMenuItem(item.Caption, item.Image) { Tag = item.Tag };
+                var source = item;
+                menuItem.Click += (o, e) => source.PerformClick();
+                if (item is DXSubMenuItem subMenu)
+                {
+                    menuItem.DropDownOpening += (o, e) => subMenu.OnBeforePopup();
+                    AddItems(menuItem.DropDownItems, subMenu.Items);
+                }
+
+                target.Add(menuItem);
+            }
+        }
+    }
+}
