@@ -39,7 +39,7 @@ namespace Nortavex.Business.eBilling
 
                 // Only an Ok result fills the cache; any other result leaves both fields null, so
                 // the next call asks again.
-                if (result == OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.Ok)
+                if (result == OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK)
                 {
                     var username = (string)bi.Properties["EBillServiceLoginForm_Username"].Value;
                     var password = (string)bi.Properties["EBillServiceLoginForm_Password"].Value;

@@ -8,6 +8,7 @@ using Nortavex.Business.eBilling.ZugFerd;
 using System.Collections.Generic;
 using System.Xml.Serialization;
 using Nortavex.Diagnostics;
+using Nortavex.Utils;
 using Nortavex.Business.FinancialMessages;
 
 namespace Nortavex.Business.eBilling.ZugFerd.V1._0

@@ -505,9 +505,12 @@ namespace Nortavex.Business.eBilling.ZugFerd.V2._2
                         {
                             new ReferencedProductType
                             {
-                                Name = new TextType
+                                Name = new[]
                                 {
-                                    Value = row.ProductVariantCode
+                                    new TextType
+                                    {
+                                        Value = row.ProductVariantCode
+                                    }
                                 },
                                 SellerAssignedID = new IDType
                                 {

@@ -5,6 +5,7 @@ using System.Linq;
 using System.Diagnostics;
 using System.Xml.Serialization;
 using Nortavex.Diagnostics;
+using Nortavex.Utils;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Business.FinancialMessages;
 using Nortavex.Business.Taxes;

@@ -1,0 +1,22 @@
+using System;
+using OblaTec.BW2Browser.Transport;
+using Xunit;
+
+namespace Nortavex.CPortalIntegration.Tests
+{
+    public class StartupTests
+    {
+        [Fact]
+        public void ConnectionWithoutBaseUrlIsNotConfigured()
+        {
+            ContainerFactory.RegisterInstance<CPortalConnectionSettings>(x => new CPortalConnectionSettings());
+            ContainerFactory.RegisterInstance<ITimeService>(x => new OblaTec.BW2Browser.Tools.TimeService());
+            new Startup().Init();
+
+            var connection = ContainerFactory.GetItem<ICPortalConnection>();
+
+            Assert.False(connection.IsConfigured);
+            Assert.Throws<InvalidOperationException>(() => connection.Client);
+        }
+    }
+}
