@@ -33,7 +33,7 @@ namespace CPortalStandIn
     public string LastAuthorization { get; private set; }
 
     /// <summary>
-    /// prefix is the listener prefix, e.g. "http://127.0.0.1:8791/"; with a token only requests
+    /// prefix is the listener prefix, e.g. "http://127.0.0.1:8792/"; with a token only requests
     /// bearing "Bearer token" are served, the others get 401.
     /// </summary>
     public CPortalServer(string prefix, string token)

@@ -1,6 +1,6 @@
 // Stand-in for the customer portal's REST API (no such server can be had here): runs the server
 // until Enter is pressed or the process is stopped.
-// Usage: CPortalStandIn.exe [prefix] [token]   (prefix default http://127.0.0.1:8791/)
+// Usage: CPortalStandIn.exe [prefix] [token]   (prefix default http://127.0.0.1:8792/)
 // The client finds it through the portal setting that fills CPortalConnectionSettings.BaseUrl.
 using System;
 using System.Threading;
@@ -11,7 +11,7 @@ namespace CPortalStandIn
   {
     public static int Main(string[] args)
     {
-      string prefix = args.Length > 0 ? args[0] : "http://127.0.0.1:8791/";
+      string prefix = args.Length > 0 ? args[0] : "http://127.0.0.1:8792/";
       string token = args.Length > 1 ? args[1] : null;
 
       using (var server = new CPortalServer(prefix, token))
