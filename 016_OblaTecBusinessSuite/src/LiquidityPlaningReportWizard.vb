@@ -6,7 +6,7 @@ Imports Nortavex.BW2Client.Extensions
 ''' stored again when the dialog is hidden.
 ''' </summary>
 Public Class LiquidityPlaningReportWizard
-    Inherits Nortavex.BW2Client.Extensions.BusinessSuiteBase
+    Inherits BusinessSuiteBase
 
 #Region "Public Properties"
     Public ReadOnly Property LiquidityPlanningData As Nortavex.Business.Finance.LiquidityPlanningData

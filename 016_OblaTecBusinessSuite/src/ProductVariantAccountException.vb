@@ -2,7 +2,7 @@ Public Class ProductVariantAccountException
 	Inherits BW2Browser.BusinessObjects.BW2CancelledException
 
 #Region "Property"
-	Private target As Accounts.Target
+	Private target As OblaTec.BusinessSuite.Target
 
 #End Region
 
@@ -14,9 +14,9 @@ Public Class ProductVariantAccountException
 	Public Overrides ReadOnly Property Title() As String
 		Get
 			Select Case target
-				Case Accounts.Target.Supplier
+				Case OblaTec.BusinessSuite.Target.Supplier
 					Return "AccountIsAlreadySelectedAsSupplierTitle"
-				Case Accounts.Target.Customer
+				Case OblaTec.BusinessSuite.Target.Customer
 					Return "AccountIsAlreadySelectedAsCustomerTitle"
 			End Select
 		End Get
@@ -31,7 +31,7 @@ Public Class ProductVariantAccountException
 #End Region
 
 #Region "Constructor"
-	Public Sub New(ByVal msg As String, ByVal target As Accounts.Target)
+	Public Sub New(ByVal msg As String, ByVal target As OblaTec.BusinessSuite.Target)
 		MyBase.New(msg, Nothing)
 		Me.target = target
 	End Sub

@@ -11,7 +11,6 @@ using DevExpress.XtraGrid.Views.Grid;
 using DevExpress.XtraGrid.Views.Layout;
 using DevExpress.XtraTreeList;
 using System;
-using Nortavex.Shared;
 namespace Nortavex.Controls
 {
 	/// <summary>
@@ -40,7 +39,7 @@ namespace Nortavex.Controls
 			ContainerFactory.Register<ListOfItems.Grid.GridView, ListOfItems.Grid.IGridView>();
 			ContainerFactory.Register<ListOfItems.Card.CardView, ListOfItems.Card.ICardView>();
 			ContainerFactory.Register<ListOfItems.Tree.TreeView, ListOfItems.Tree.ITreeView>();
-			ContainerFactory.Register<CustomMessageBox, OblaTec.BW2Browser.ICustomMessageBox>();
+			ContainerFactory.Register<CustomMessageBox, OblaTec.BW2Browser.Controls.ui.ICustomMessageBox>();
             ContainerFactory.Register<QRCode.Invoice.InvoiceQRCodeView, QRCode.Invoice.IInvoiceQRCodeView>();
             ContainerFactory.Register<Scheduler.StartDelayView, Scheduler.IStartDelayView>();
 			ContainerFactory.Register<Scheduler.StartView, Scheduler.IStartView>();

@@ -6,6 +6,7 @@ using System.Windows.Forms;
 
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
+using OblaTec.BW2Browser.Controls.ui;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
 

@@ -1,4 +1,3 @@
-using OblaTec.BW2Browser.Extenders;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;

@@ -1,6 +1,4 @@
-using BW2Global.Services;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Data;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using DevExpress.XtraRichEdit;
@@ -15,7 +13,6 @@ using Nortavex.Controls.TextEditor;
 using Nortavex.Controls.TextEditor.TextEditorCommands;
 using Nortavex.Diagnostics;
 using Nortavex.Diagnostics.Extensions;
-using Nortavex.Shared;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 
 namespace Nortavex.Controls

@@ -23,6 +23,7 @@ using Nortavex.Controls.TextEditor.Services;
 using Nortavex.Controls.TextEditor.TextEditorCommands;
 using Nortavex.DocumentServer;
 using DevExpress.Data;
+using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 
 namespace Nortavex.Controls
 {

@@ -1,5 +1,5 @@
-using OblaTec.SolmeTia.BusinessObjects;
-using OblaTec.SolmeTia.Forms;
+using OblaTec.BW2Browser.BusinessObjects;
+using OblaTec.BW2Browser.Forms;
 
 namespace Nortavex.Controls
 {

@@ -1,4 +1,4 @@
-using OblaTec.SolmeTia.Forms;
+using OblaTec.BW2Browser.Forms;
 
 namespace Nortavex.Controls
 {

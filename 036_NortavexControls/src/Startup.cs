@@ -1,4 +1,4 @@
-using OblaTec.SolmeTia;
+using OblaTec.BW2Browser;
 using Nortavex.Controls.ResourceDisposition;
 using Nortavex.Controls.ResourceDisposition.RentalObject;
 using Nortavex.Controls.ResourceDisposition.ServiceOrder;

@@ -1,7 +1,7 @@
-using OblaTec.SolmeTia;
-using OblaTec.SolmeTia.BusinessObjects;
-using OblaTec.SolmeTia.Forms;
-using OblaTec.SolmeTia.Skin;
+using OblaTec.BW2Browser;
+using OblaTec.BW2Browser.BusinessObjects;
+using OblaTec.BW2Browser.Forms;
+using OblaTec.BW2Browser.Skin;
 using System;
 using System.Drawing;
 using System.Threading.Tasks;

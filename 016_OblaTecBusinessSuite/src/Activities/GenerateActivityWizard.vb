@@ -17,7 +17,7 @@ Namespace Activities
             CType(Host.Control("TGTemplates"), TreeGrid).SQLRestriction = "ActivityTemplateSelector_SourceGroup_BusinessObject_ID = " & RelatedGroupId
         End Sub
 
-        Protected Overrides Sub OnControlEvent(sender As Forms.Control, e As Forms.ControlEventArg)
+        Protected Overrides Sub OnControlEvent(sender As OblaTec.BW2Browser.Forms.Control, e As OblaTec.BW2Browser.Forms.ControlEventArg)
             ' A double-click creates the job and is marked handled before the base class sees the
             ' event.
             If e.Name = "DoubleClickRow" AndAlso sender.Name = "TGTemplates" Then

@@ -12,7 +12,7 @@ Namespace Activities
 
         ''' <summary>User action to mark the item as completed.</summary>
         <CallableAction(CallableActionMode.Effective)>
-        Public Sub Complete()
+        Public Sub Complete() Implements Nortavex.Business.CRM.Activity.IReminderActivityItem.Complete
 
             Me.MarkComplete()
 

@@ -19,22 +19,22 @@ Namespace Activities
         Private m_SalutationMark As String = ""
 
         Public Sub HandleTagInputControlEvent(ByVal sender As Forms.Control, ByVal e As ControlEventArg)
-            If TypeOf e Is Controls.TagInputControl.TextChanged Then
-                Dim ev As Controls.TagInputControl.TextChanged = DirectCast(e, Controls.TagInputControl.TextChanged)
+            If TypeOf e Is OblaTec.BW2Browser.Controls.TagInputControl.TextChanged Then
+                Dim ev As OblaTec.BW2Browser.Controls.TagInputControl.TextChanged = DirectCast(e, OblaTec.BW2Browser.Controls.TagInputControl.TextChanged)
                 SearchPhoneNumberItem(ev)
-            ElseIf TypeOf e Is Controls.TagInputControl.BrowseForMore Then
-                Dim ev As Controls.TagInputControl.BrowseForMore = DirectCast(e, Controls.TagInputControl.BrowseForMore)
-                BrowseForMore(DirectCast(sender, Controls.TagInputControl), ev.SupportedObjectGUID)
-            ElseIf TypeOf e Is Controls.TagInputControl.OnShowPopUpMenu Then
-                Dim ev As Controls.TagInputControl.OnShowPopUpMenu = DirectCast(e, Controls.TagInputControl.OnShowPopUpMenu)
+            ElseIf TypeOf e Is OblaTec.BW2Browser.Controls.TagInputControl.BrowseForMore Then
+                Dim ev As OblaTec.BW2Browser.Controls.TagInputControl.BrowseForMore = DirectCast(e, OblaTec.BW2Browser.Controls.TagInputControl.BrowseForMore)
+                BrowseForMore(DirectCast(sender, OblaTec.BW2Browser.Controls.TagInputControl), ev.SupportedObjectGUID)
+            ElseIf TypeOf e Is OblaTec.BW2Browser.Controls.TagInputControl.OnShowPopUpMenu Then
+                Dim ev As OblaTec.BW2Browser.Controls.TagInputControl.OnShowPopUpMenu = DirectCast(e, OblaTec.BW2Browser.Controls.TagInputControl.OnShowPopUpMenu)
                 If Not Me.Menus.KeyExists("Open") Then
                     Me.Menus.Add("Open", "OpenItem", "edit-item")
                 End If
                 ev.MenuItem.Item("Open").CustomData("Tag") = ev.Tag
                 ev.MenuBar.Add(ev.MenuItem.Item("Open"))
                 ev.MenuBar.AddSeparator()
-            ElseIf TypeOf e Is Controls.TagInputControl.TagAdding Then
-                Dim ev As Controls.TagInputControl.TagAdding = DirectCast(e, Controls.TagInputControl.TagAdding)
+            ElseIf TypeOf e Is OblaTec.BW2Browser.Controls.TagInputControl.TagAdding Then
+                Dim ev As OblaTec.BW2Browser.Controls.TagInputControl.TagAdding = DirectCast(e, OblaTec.BW2Browser.Controls.TagInputControl.TagAdding)
                 ' Guards against re-entry: the property writes below raise OnPropertyChanged, and
                 ' AddReceiver, RemoveReceiver and the tag-adding code there return early while
                 ' m_tagAdding is set. Without this, the tag being added here would be added a
@@ -58,7 +58,7 @@ Namespace Activities
                         ' Reached with m_tagAdding set, so the link properties assigned inside
                         ' BrowseForPhoneNumbers do not add a duplicate tag through
                         ' OnPropertyChanged.
-                        BrowseForPhoneNumbers(DirectCast(sender, Controls.TagInputControl), ev.Tag.CustomString("BrowseForMore"))
+                        BrowseForPhoneNumbers(DirectCast(sender, OblaTec.BW2Browser.Controls.TagInputControl), ev.Tag.CustomString("BrowseForMore"))
                     End If
                     ' ItemBOID is a Long used as a Boolean, so tags without an owning business
                     ' object (BOID 0) never set a link property.
@@ -81,19 +81,19 @@ Namespace Activities
                 Finally
                     m_tagAdding = False
                 End Try
-            ElseIf TypeOf e Is Controls.TagInputControl.AsyncDataAvailable Then
-                Dim ev As Controls.TagInputControl.AsyncDataAvailable = DirectCast(e, Controls.TagInputControl.AsyncDataAvailable)
+            ElseIf TypeOf e Is OblaTec.BW2Browser.Controls.TagInputControl.AsyncDataAvailable Then
+                Dim ev As OblaTec.BW2Browser.Controls.TagInputControl.AsyncDataAvailable = DirectCast(e, OblaTec.BW2Browser.Controls.TagInputControl.AsyncDataAvailable)
                 Me.DataAvailable(ev.Event, ev.Table)
-            ElseIf TypeOf e Is Controls.TagInputControl.TagCollectionModified Then
+            ElseIf TypeOf e Is OblaTec.BW2Browser.Controls.TagInputControl.TagCollectionModified Then
                 ' Only a control whose name ends in "To" feeds Activity_To.
                 If Not sender.Name.EndsWith("To") Then
                     Exit Sub
                 End If
                 If Not Me.Properties("Activity_To").ReadOnly Then
-                    Me.Properties("Activity_To").ManagedValue = Sms.EmailTagsToString(DirectCast(sender, Controls.TagInputControl))
+                    Me.Properties("Activity_To").ManagedValue = Sms.EmailTagsToString(DirectCast(sender, OblaTec.BW2Browser.Controls.TagInputControl))
                 End If
-            ElseIf TypeOf e Is Controls.TagInputControl.TagDoubleClicked Then
-                Dim ev As Controls.TagInputControl.TagDoubleClicked = DirectCast(e, Controls.TagInputControl.TagDoubleClicked)
+            ElseIf TypeOf e Is OblaTec.BW2Browser.Controls.TagInputControl.TagDoubleClicked Then
+                Dim ev As OblaTec.BW2Browser.Controls.TagInputControl.TagDoubleClicked = DirectCast(e, OblaTec.BW2Browser.Controls.TagInputControl.TagDoubleClicked)
                 If ev.Tag.CanOpen Then
                     If Me.ReadOnly Then
                         Me.OpenItem(ev.Tag.ItemID, ev.Tag.ItemBOID, BusinessItem.OpenStyle.ReadOnly).Show()
@@ -109,9 +109,9 @@ Namespace Activities
         ''' Joins the "Email" custom strings, which hold phone numbers in this class, with ";" and
         ''' skips blank ones. Tags "a", "", "b" give "a;b".
         ''' </summary>
-        Public Shared Function EmailTagsToString(ByVal tic As Controls.TagInputControl) As String
+        Public Shared Function EmailTagsToString(ByVal tic As OblaTec.BW2Browser.Controls.TagInputControl) As String
             Dim result As String = ""
-            For Each ti As Controls.TagInput In tic.Tags
+            For Each ti As OblaTec.BW2Browser.Controls.TagInput In tic.Tags
                 Dim email As String = ti.CustomString("Email")
                 If Trim(email) <> "" Then
                     If result <> "" Then result &= ";"
@@ -132,7 +132,7 @@ Namespace Activities
             End Get
         End Property
 
-        Private Sub SearchPhoneNumberItem(ByVal ev As Controls.TagInputControl.TextChanged)
+        Private Sub SearchPhoneNumberItem(ByVal ev As OblaTec.BW2Browser.Controls.TagInputControl.TextChanged)
             Dim intelli As New SmsAddressesIntelliSense
             Dim sql As String = intelli.GetSelectionSql(ev.Text, Portal)
             ' A Nothing SQL means no query is started, so DataAvailable is not raised for this
@@ -141,7 +141,7 @@ Namespace Activities
             ev.Control.AsyncGetTable(ev, sql)
         End Sub
 
-        Public Sub BrowseForMore(ByVal control As Controls.TagInputControl, ByVal guid As String)
+        Public Sub BrowseForMore(ByVal control As OblaTec.BW2Browser.Controls.TagInputControl, ByVal guid As String)
             Dim ids() As Long = BrowseMultiSelect(guid, String.Empty, "")
             ' A cancelled or empty browse adds nothing.
             If ids IsNot Nothing AndAlso ids.Length > 0 Then
@@ -149,7 +149,7 @@ Namespace Activities
             End If
         End Sub
 
-        Public Sub BrowseForPhoneNumbers(ByVal control As Controls.TagInputControl, ByVal guid As String)
+        Public Sub BrowseForPhoneNumbers(ByVal control As OblaTec.BW2Browser.Controls.TagInputControl, ByVal guid As String)
             Dim filter As String = String.Empty
             Select Case guid
                 Case "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e" ' Personnel
@@ -191,7 +191,7 @@ Namespace Activities
         ''' Tags follow the order of ids, not of the table. IDs of 0, IDs without a row and rows
         ''' without a number are skipped.
         ''' </summary>
-        Private Sub AddPhoneNumberTags(ByVal control As Controls.TagInputControl, ByVal t As Tools.Table, ByVal ids() As Long)
+        Private Sub AddPhoneNumberTags(ByVal control As OblaTec.BW2Browser.Controls.TagInputControl, ByVal t As Tools.Table, ByVal ids() As Long)
             Dim DisplayMode As String = "Medium"
             ' Modify notifications are held until all tags are added, then raised once by
             ' ResumeModify.
@@ -203,7 +203,7 @@ Namespace Activities
                     Dim phoneNumber As String = CStr(t.GetValue(rowIdx, "PhoneNumber"))
                     If String.IsNullOrEmpty(phoneNumber) = False Then
                         Dim BOID As Long = CLng(t.GetValue(rowIdx, "Item_BOID"))
-                        Dim ti As New Controls.TagInput
+                        Dim ti As New OblaTec.BW2Browser.Controls.TagInput
                         Dim bgi As BW2Browser.Infos.BusinessObjectInfo = Me.Portal.ConfigurationInfo.BusinessObjectInfos(BOID)
                         ti.ItemID = ids(i)
                         ti.IconKey = bgi.PictureKey
@@ -219,14 +219,14 @@ Namespace Activities
             control.ResumeModify(True)
         End Sub
 
-        Public Sub DataAvailable(ByVal ev As Controls.TagInputControl.TextChanged, ByVal t As Tools.Table)
+        Public Sub DataAvailable(ByVal ev As OblaTec.BW2Browser.Controls.TagInputControl.TextChanged, ByVal t As Tools.Table)
             Dim emailIntelli As New EmailAddressesIntelliSense
             emailIntelli.ParseSelectionResults(t, Me.Portal)
             If emailIntelli.Count > 0 Then
                 ev.ResultsCount = emailIntelli.Count
                 If emailIntelli.Count < emailIntelli.MatchCount Then ev.ShowBrowseForMore = False
                 For Each v As EmailAddressesIntelliSense.Value In emailIntelli
-                    Dim ti As New Controls.TagInput
+                    Dim ti As New OblaTec.BW2Browser.Controls.TagInput
                     ' An OwnerBoid of 0 marks a result with no owning item. Its display text is
                     ' then stored as the number itself.
                     If v.OwnerBoid Then
@@ -245,7 +245,7 @@ Namespace Activities
             End If
             If ev.Control.Name.EndsWith("To") Then
                 If Trim(ev.Text) <> "" AndAlso ValidateSmsNumbers(ev.Text) Then
-                    Dim ti As New Controls.TagInput
+                    Dim ti As New OblaTec.BW2Browser.Controls.TagInput
                     ' The tag shows the converted number, while "Email" keeps the text exactly as
                     ' typed. That raw text is what reaches Activity_To.
                     ti.Text = m_phoneNumberConverter.Convert(ev.Text)
@@ -253,7 +253,7 @@ Namespace Activities
                     ti.IconKey = "ClbSMSDraft"
                     ' A separator goes between the matched tags and the typed-number tag only when
                     ' there are already matches.
-                    If ev.Tags.Count > 0 Then ev.Tags.Add(Controls.TagInput.Separator)
+                    If ev.Tags.Count > 0 Then ev.Tags.Add(OblaTec.BW2Browser.Controls.TagInput.Separator)
                     ev.Tags.Add(ti)
                 End If
                 ' With AutoSelect, any candidate at all resolves the input at once and marks the
@@ -264,7 +264,7 @@ Namespace Activities
                         ev.Resolve()
                         Exit Sub
                     Else
-                        ev.Tags.Add(Controls.TagInput.Separator)
+                        ev.Tags.Add(OblaTec.BW2Browser.Controls.TagInput.Separator)
                     End If
                 End If
                 ' The browse entries are added in the order of this array. A GUID found neither as
@@ -272,14 +272,14 @@ Namespace Activities
                 ev.AutoSelect = False
                 For Each guid As String In New String() {"bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", "d21c2edb-6e2e-4e0a-a58a-9ef5ab80b4ab", "995837f1-b13f-4010-aef1-85d6b56b8797", "7316f2e8-b2ae-41df-a657-053080a3f79d"}
                     If Me.Portal.ConfigurationInfo.BusinessObjectInfos.Exists(guid) Then
-                        Dim ti As New Controls.TagInput
+                        Dim ti As New OblaTec.BW2Browser.Controls.TagInput
                         Dim bgi As BW2Browser.Infos.BusinessObjectInfo = Me.Portal.ConfigurationInfo.BusinessObjectInfos(guid)
                         ti.IconKey = bgi.PictureKey
                         ti.Text = bgi.CurrentCaption
                         ti.CustomString("BrowseForMore") = guid
                         ev.Tags.Add(ti)
                     ElseIf Me.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(guid) Then
-                        Dim ti As New Controls.TagInput
+                        Dim ti As New OblaTec.BW2Browser.Controls.TagInput
                         Dim bggi As BW2Browser.Infos.BusinessObjectGroupInfo = Me.Portal.ConfigurationInfo.BusinessObjectGroupInfos(guid)
                         ti.IconKey = bggi.PictureKey
                         ti.Text = bggi.CurrentCaption
@@ -292,7 +292,7 @@ Namespace Activities
                 ' Non-"To" controls get a single inactive "No match" entry instead of an empty
                 ' list. TagAdding turns it into a browse.
                 If ev.Tags.Count = 0 Then
-                    Dim ti As New Controls.TagInput
+                    Dim ti As New OblaTec.BW2Browser.Controls.TagInput
                     ti.IconKey = ""
                     ti.Text = GetCaptionByKey("No match")
                     ti.CustomString("Active") = "false"
@@ -302,15 +302,15 @@ Namespace Activities
             ev.Resolve()
         End Sub
 
-        Private Function GetPhoneNumberTagInputControl() As Controls.TagInputControl
-            Dim tic As Controls.TagInputControl = Nothing
+        Private Function GetPhoneNumberTagInputControl() As OblaTec.BW2Browser.Controls.TagInputControl
+            Dim tic As OblaTec.BW2Browser.Controls.TagInputControl = Nothing
             ' Nothing when there is no host, for example when the item is not shown.
-            If Me.Host IsNot Nothing Then tic = DirectCast(Me.Host.Control("TagInputControlTo"), Controls.TagInputControl)
+            If Me.Host IsNot Nothing Then tic = DirectCast(Me.Host.Control("TagInputControlTo"), OblaTec.BW2Browser.Controls.TagInputControl)
             Return tic
         End Function
 
         Protected Overridable Sub HandleTagInputOnLayoutComplete()
-            Dim emailTagInputControl As Controls.TagInputControl = Nothing
+            Dim emailTagInputControl As OblaTec.BW2Browser.Controls.TagInputControl = Nothing
             Try
                 emailTagInputControl = GetPhoneNumberTagInputControl()
                 If emailTagInputControl IsNot Nothing Then
@@ -320,7 +320,7 @@ Namespace Activities
                     table.FullTranslate(Me.Portal, "Item_ID", "Item_BOID", "Caption", "Medium")
                     emailTagInputControl.SuspendModify()
                     For ix As Integer = 0 To table.RowCount - 1
-                        Dim ti As New Controls.TagInput
+                        Dim ti As New OblaTec.BW2Browser.Controls.TagInput
                         Dim email As String = CStr(table.GetValue(ix, 2))
                         ti.ItemID = CLng(table.GetValue(ix, 0))
                         ' Item_ID 0 means the recipient is a bare number with no linked item, so
@@ -340,7 +340,7 @@ Namespace Activities
                     ' Recipients added next set Modified, so OnBeforeSave copies them back.
                     emailTagInputControl.Modified = False
                     If Me.Recipients.Count > 0 Then
-                        For Each ti As Controls.TagInput In Me.Recipients.TagInputs
+                        For Each ti As OblaTec.BW2Browser.Controls.TagInput In Me.Recipients.TagInputs
                             emailTagInputControl.AddTag(ti)
                         Next
                         ' Cleared after being moved into the control, so they are not added twice
@@ -354,8 +354,8 @@ Namespace Activities
             End Try
         End Sub
 
-        Public Function CreateEmailTagInputFromID(ByVal id As Long, ByVal email As String) As Controls.TagInput
-            Dim ti As New Controls.TagInput
+        Public Function CreateEmailTagInputFromID(ByVal id As Long, ByVal email As String) As OblaTec.BW2Browser.Controls.TagInput
+            Dim ti As New OblaTec.BW2Browser.Controls.TagInput
             Dim bgi As BW2Browser.Infos.BusinessObjectInfo = Me.Portal.GetItemBusinessObjectInfo(id)
             ti.ItemID = id
             ti.ItemBOID = bgi.ID
@@ -398,7 +398,7 @@ Namespace Activities
                 ' Numbers with no matching row become plain tags with the draft icon and no item
                 ' link.
                 Dim i As Integer = table.GetRowIndex(phoneNumbers(j), "PhoneNumber")
-                Dim ti As New Controls.TagInput
+                Dim ti As New OblaTec.BW2Browser.Controls.TagInput
                 If i >= 0 Then
                     ti.ItemID = CLng(table.GetValue(i, 0))
                     ti.ItemBOID = CLng(table.GetValue(i, 1))
@@ -420,7 +420,7 @@ Namespace Activities
             HandleTagInputOnLayoutComplete()
             ' A saved item whose To is read-only also gets a disabled number control.
             If Me.ID AndAlso Me.Properties("Activity_To").ReadOnly Then
-                Dim numberTic As Controls.TagInputControl = Me.GetPhoneNumberTagInputControl
+                Dim numberTic As OblaTec.BW2Browser.Controls.TagInputControl = Me.GetPhoneNumberTagInputControl
                 If numberTic IsNot Nothing Then numberTic.Enabled = False
             End If
         End Sub
@@ -568,7 +568,7 @@ Namespace Activities
                                             If m_tagAdding = False Then
                                                 Try
                                                     x = Me.GetReceiverCellNumber(ID)
-                                                    Dim numberTic As Controls.TagInputControl = Me.GetPhoneNumberTagInputControl
+                                                    Dim numberTic As OblaTec.BW2Browser.Controls.TagInputControl = Me.GetPhoneNumberTagInputControl
                                                     If numberTic IsNot Nothing Then numberTic.AddTag(Me.CreateEmailTagInputFromID(ID, x)) Else Me.Properties("Activity_To").Value = x
                                                 Catch
                                                 End Try
@@ -739,9 +739,9 @@ Namespace Activities
                 For Each ctrl As Forms.Control In Me.Host.GetControls()
                     ' Only a modified "To" control replaces Recipients. Modified is then reset so
                     ' a second save in the same session does not copy again.
-                    If TypeOf ctrl Is Controls.TagInputControl AndAlso ctrl.Modified AndAlso ctrl.Name.EndsWith("To") Then
+                    If TypeOf ctrl Is OblaTec.BW2Browser.Controls.TagInputControl AndAlso ctrl.Modified AndAlso ctrl.Name.EndsWith("To") Then
                         Me.Recipients.Clear()
-                        Me.Recipients.AddRange(DirectCast(ctrl, Controls.TagInputControl).Tags)
+                        Me.Recipients.AddRange(DirectCast(ctrl, OblaTec.BW2Browser.Controls.TagInputControl).Tags)
                         ctrl.Modified = False
                     End If
                 Next
@@ -839,11 +839,11 @@ Namespace Activities
             Dim EmailAddress As String = Me.GetReceiverCellNumber(ID)
             If EmailAddress = "" Then Exit Sub
             If Me.Visible Then
-                Dim emailTagInputControl As Controls.TagInputControl = Me.GetPhoneNumberTagInputControl
+                Dim emailTagInputControl As OblaTec.BW2Browser.Controls.TagInputControl = Me.GetPhoneNumberTagInputControl
                 Dim found As Boolean = False
                 ' A recipient counts as present when its item ID matches, or its number matches
                 ' ignoring case.
-                For Each ti As Controls.TagInput In emailTagInputControl.Tags
+                For Each ti As OblaTec.BW2Browser.Controls.TagInput In emailTagInputControl.Tags
                     If ti.ItemID = ID Then
                         found = True
                         Exit For
@@ -862,7 +862,7 @@ Namespace Activities
                 emailTagInputControl = Nothing
             Else
                 Dim found As Boolean = False
-                For Each recipient As Controls.TagInput In Me.Recipients.TagInputs
+                For Each recipient As OblaTec.BW2Browser.Controls.TagInput In Me.Recipients.TagInputs
                     If recipient.ItemID = ID Then
                         found = True
                         Exit For
@@ -875,7 +875,7 @@ Namespace Activities
                 If found = False Then
                     Me.Recipients.Add(Me.CreateEmailTagInputFromID(ID, EmailAddress))
                     Dim EmailAddresses As String = ""
-                    For Each ti As Controls.TagInput In Recipients.TagInputs
+                    For Each ti As OblaTec.BW2Browser.Controls.TagInput In Recipients.TagInputs
                         Dim email As String = ti.CustomString("Email")
                         If Trim(email) <> "" Then
                             If EmailAddresses <> "" Then EmailAddresses &= ";"
@@ -900,9 +900,9 @@ Namespace Activities
             If ID = 0 Then Exit Sub
 
             If Me.Visible Then
-                Dim emailTagInputControl As Controls.TagInputControl = Me.GetPhoneNumberTagInputControl
-                Dim ti As Controls.TagInput = Nothing
-                For Each tti As Controls.TagInput In emailTagInputControl.Tags
+                Dim emailTagInputControl As OblaTec.BW2Browser.Controls.TagInputControl = Me.GetPhoneNumberTagInputControl
+                Dim ti As OblaTec.BW2Browser.Controls.TagInput = Nothing
+                For Each tti As OblaTec.BW2Browser.Controls.TagInput In emailTagInputControl.Tags
                     ' Only the first tag with this item ID is removed.
                     If tti.ItemID = ID Then
                         ti = tti
@@ -921,7 +921,7 @@ Namespace Activities
                 ' unchanged.
                 If Me.Recipients.Remove(ID) IsNot Nothing Then
                     Dim EmailAddresses As String = ""
-                    For Each ti As Controls.TagInput In Recipients.TagInputs
+                    For Each ti As OblaTec.BW2Browser.Controls.TagInput In Recipients.TagInputs
                         Dim email As String = ti.CustomString("Email")
                         If Trim(email) <> "" Then
                             If EmailAddresses <> "" Then EmailAddresses &= ";"

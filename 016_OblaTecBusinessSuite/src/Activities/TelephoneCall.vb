@@ -442,7 +442,7 @@ Namespace Activities
             Return "baeb2190-4cbb-493d-a1cc-d7d8103864a7"
         End Function
         <CallableAction(CallableActionMode.Modify)>
-        Public Overloads Sub Complete()
+        Public Overloads Sub Complete() Implements IReminderActivityItem.Complete
             Me.MarkComplete()
         End Sub
 

@@ -25,7 +25,7 @@ Namespace Activities
         ''' Keys are page names in ContainerTemplates; a page is visible only when its group
         ''' contains the selected object type.
         ''' </summary>
-        Private ReadOnly templateGroups As IDictionary(Of String, BusinessObjectGroupInfo) = New Dictionary(Of String, BusinessObjectGroupInfo) From {
+        Private ReadOnly templateGroups As IDictionary(Of String, Nortavex.Business.Constants.BusinessObjectGroupInfo) = New Dictionary(Of String, Nortavex.Business.Constants.BusinessObjectGroupInfo) From {
 			{"ActivityPage", Nortavex.Business.Constants.Activities.Groups.ActivityTemplates},
 			{"DocumentPage", Nortavex.Business.Constants.Activities.Groups.DocumentTemplates}
 		}

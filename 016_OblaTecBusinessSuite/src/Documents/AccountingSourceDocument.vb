@@ -40,7 +40,7 @@ Namespace Documents
         ''' <summary>
         ''' Factory pattern for accounting source documents
         ''' </summary>
-        Public Shared Function CreateAccountingSourceDocument(ByVal sourceDocument As Nortavex.Business.CRM.Documents.DocumentBase, ByVal sourceItem As IAttachmentAccountingSourceDocument) As AccountingSourceDocument
+        Public Shared Function CreateAccountingSourceDocument(ByVal sourceDocument As OblaTec.BusinessSuite.Documents.DocumentBase, ByVal sourceItem As IAttachmentAccountingSourceDocument) As AccountingSourceDocument
             ' FillOutProperties throws for records that already have an ID, so it must run on the
             ' new item before it is ever saved.
             Dim accountingSourceDocument As AccountingSourceDocument = CType(sourceDocument.Portal.CreateItem(Nortavex.Business.Constants.DocumentManagement.Objects.AccountingSourceDocument.Guid, False), AccountingSourceDocument)
@@ -189,7 +189,7 @@ Namespace Documents
         ''' <summary>
         ''' Implements OnDeleteItem
         ''' </summary>
-        Public Shared Sub OnDeleteItem(ByVal ItemID As Long, ByVal BOI As BusinessObjectInfo, ByVal DeleteInfo As DeleteInfo)
+        Public Shared Sub OnDeleteItem(ByVal ItemID As Long, ByVal BOI As BusinessObjectInfo, ByVal DeleteInfo As OblaTec.BW2Browser.DeleteInfo)
             ' Any exception thrown here blocks the deletion.
             Dim table = DeleteInfo.Portal.GetTableNoCacheUpdate($"select AccountingSourceDocument_Item_ID, AccountingSourceDocument_Item_BOID, AccountingSourceDocument_Document_ID from terpAccountingSourceDocuments where AccountingSourceDocument_ID = {ItemID}")
             Dim sourceItemId As Int64 = Convert.ToInt64(table.GetValue("AccountingSourceDocument_Item_ID"))
@@ -230,7 +230,7 @@ Namespace Documents
         ''' <summary>
         ''' Fills out the properties of a new source document record from the document and the item it is attached to
         ''' </summary>
-        Private Sub FillOutProperties(ByVal sourceDocument As Nortavex.Business.CRM.Documents.DocumentBase, ByVal sourceItem As IAttachmentAccountingSourceDocument)
+        Private Sub FillOutProperties(ByVal sourceDocument As OblaTec.BusinessSuite.Documents.DocumentBase, ByVal sourceItem As IAttachmentAccountingSourceDocument)
             If Me.ID <> 0 Then
                 Throw New InvalidOperationException("It is not allowed to delete modify source document records")
             End If

@@ -13,7 +13,7 @@ Namespace Documents
         Private Const DefaultCleanUpTimeInDays As Integer = 14
         Private Const DefaultServiceCleanUpTimeInDays As Integer = 1
 
-        Private WithEvents m_app As Application
+        Private WithEvents m_app As OblaTec.BW2Browser.Application
         Private WithEvents m_portal As Portal
         Private m_AttachmentsToCheck As New Hashtable
         Private m_AttachmentsToDelete As New Hashtable

@@ -2277,7 +2277,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 				' Store image dimensions
 				Using ms As New MemoryStream(imageData, False)
-					Using img As Drawing.Image = Drawing.Image.FromStream(ms)
+					Using img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
 						Properties("Document_Width").Value = img.Width
 						Properties("Document_Height").Value = img.Height
 					End Using
@@ -2432,12 +2432,12 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			End If
 			m_ProgressItem.Line2 = line2
 			If (Me.m_direction = 0) Then
-				Me.m_ProgressItem.ProgressColor = Drawing.Color.DarkGreen
+				Me.m_ProgressItem.ProgressColor = System.Drawing.Color.DarkGreen
 				m_ProgressItem.Title = GetCaptionByKey("UploadProgress")
 				m_ProgressItem.TitleIcon = "filetransfer_up"
 
 			Else
-				Me.m_ProgressItem.ProgressColor = Drawing.Color.DarkBlue
+				Me.m_ProgressItem.ProgressColor = System.Drawing.Color.DarkBlue
 				m_ProgressItem.Title = GetCaptionByKey("DownloadProgress")
 				m_ProgressItem.TitleIcon = "filetransfer_down"
 			End If
@@ -2530,10 +2530,10 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			If (Me.m_ProgressItem IsNot Nothing) Then
 				If (m_progressValue = 0) Then
 					If (Me.m_direction = 0) Then
-						Me.m_ProgressItem.ProgressColor = Drawing.Color.DarkGreen
+						Me.m_ProgressItem.ProgressColor = System.Drawing.Color.DarkGreen
 						m_ProgressItem.TitleIcon = "filetransfer_up"
 					Else
-						Me.m_ProgressItem.ProgressColor = Drawing.Color.DarkBlue
+						Me.m_ProgressItem.ProgressColor = System.Drawing.Color.DarkBlue
 						m_ProgressItem.TitleIcon = "filetransfer_down"
 					End If
 				End If

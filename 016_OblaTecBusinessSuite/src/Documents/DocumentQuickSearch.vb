@@ -76,7 +76,7 @@ Public Class DocumentQuickSearch
         Return l
     End Function
 
-    Public Function GetOwnerBusinessObjectGuid() As String Implements IItemFolders.GetOwnerBusinessObjectGuid
+    Public Function GetOwnerBusinessObjectGuid() As String Implements IMenuProvider.GetOwnerBusinessObjectGuid
         Return Me.BusinessObject.GUID
     End Function
 

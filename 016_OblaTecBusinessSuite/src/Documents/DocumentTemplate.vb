@@ -10,7 +10,7 @@ Imports Nortavex.Utils
 
 Namespace Documents
 Public Class SecuritySetting
-    Inherits Documents.BusinessSuiteBase
+    Inherits BusinessSuiteBase
 
     Private m_cellSecurity As Int32 = -1
 
@@ -109,7 +109,7 @@ Public Class SecuritySetting
                 ' reuse m_table so grid edits survive. Settings passed through OnSetObject after
                 ' that first refresh are not shown.
                 If m_table Is Nothing Then
-                    m_table = GetSecurityTable(CType(e, Controls.TreeGrid.RefreshingData).Table)
+                    m_table = GetSecurityTable(CType(e, OblaTec.BW2Browser.Controls.TreeGrid.RefreshingData).Table)
                     If securitySettings.Count > 0 Then
                         ' Rows are added in one call and then filled by index from 0. Every row
                         ' gets the document security BOID.
@@ -123,7 +123,7 @@ Public Class SecuritySetting
                             m_table.SetValue(i, "ItemSecuritySetting_CanDelete", securitySettings(i).CanDelete)
                         Next
                     End If
-                    CType(e, Controls.TreeGrid.RefreshingData).Table = m_table
+                    CType(e, OblaTec.BW2Browser.Controls.TreeGrid.RefreshingData).Table = m_table
                 End If
             ElseIf e.Name = "MenuItemsRefreshed" Then
                 Try
@@ -131,8 +131,8 @@ Public Class SecuritySetting
                 Catch
                     'nothing to do
                 End Try
-            ElseIf TypeOf e Is Controls.TreeGrid.BeforeEditCell Then
-                Dim e2 As Controls.TreeGrid.BeforeEditCell = e
+            ElseIf TypeOf e Is OblaTec.BW2Browser.Controls.TreeGrid.BeforeEditCell Then
+                Dim e2 As OblaTec.BW2Browser.Controls.TreeGrid.BeforeEditCell = e
                 Dim sColName As String = tg.InnerTable.Columns.Column(e2.ColumnIndex).Name
                 ' Columns map to properties by swapping the prefix, so
                 ' ItemSecuritySetting_CanWrite is edited through Runtime_CanWrite. Columns with no
@@ -142,8 +142,8 @@ Public Class SecuritySetting
                     e2.EditProperty = Properties(Replace(sColName, "ItemSecuritySetting_", "Runtime_"))
                     e2.Handled = True
                 End If
-            ElseIf TypeOf e Is Controls.TreeGrid.BeforeStopEdit Then
-                Dim e2 As Controls.TreeGrid.BeforeStopEdit = e
+            ElseIf TypeOf e Is OblaTec.BW2Browser.Controls.TreeGrid.BeforeStopEdit Then
+                Dim e2 As OblaTec.BW2Browser.Controls.TreeGrid.BeforeStopEdit = e
                 Dim sColName As String = tg.InnerTable.Columns.Column(e2.ColumnIndex).Name
                 ' The edited value is written back to the cell and the edit property is released,
                 ' so the row holds the value OnGetObject reads.
@@ -248,7 +248,7 @@ Public Class SecuritySetting
                 ' In virtual mode the entry is only appended to the grid and then closed.
                 ' Otherwise it is queued in the script.
                 If InvokeAsVirtual = True Then
-                    OblaTec.BW2Browser.PublicObjects.VirtualItem.SaveToTable(m_newSecurityItem, CType(BItem.Host.Control("TGSecurity"), Controls.TreeGrid), -1)
+                    OblaTec.BW2Browser.PublicObjects.VirtualItem.SaveToTable(m_newSecurityItem, CType(BItem.Host.Control("TGSecurity"), OblaTec.BW2Browser.Controls.TreeGrid), -1)
                     m_newSecurityItem.Close()
                 Else
                     m_newSecurityItem.SaveAndCloseToDBScript(dbScript, False)

@@ -174,12 +174,12 @@ Namespace Financials
             ' The restriction is set before MyBase.OnLayout runs. Ids 1, 5 and 9 give "Currency_ID
             ' IN (1,5,9)".
             If CurrencyIds.Count > 0 Then
-                Dim treeGridCurrencyRates As Controls.TreeGrid = (CType(Host.Control("TGCurrencyRates"), Controls.TreeGrid))
+                Dim treeGridCurrencyRates As OblaTec.BW2Browser.Controls.TreeGrid = (CType(Host.Control("TGCurrencyRates"), OblaTec.BW2Browser.Controls.TreeGrid))
                 treeGridCurrencyRates.SQLRestriction = "Currency_ID IN (" & String.Join(",", m_CurrencyIds) & ")"
                 treeGridCurrencyRates.SortEnabled = True
             End If
             ' DialogText is used as a caption key, not as literal text.
-            CType(Host.Control("lblDialogText"), Controls.Label).CaptionKey = Me.DialogText
+            CType(Host.Control("lblDialogText"), OblaTec.BW2Browser.Controls.Label).CaptionKey = Me.DialogText
             MyBase.OnLayout()
         End Sub
 
@@ -196,7 +196,7 @@ Namespace Financials
                 ' The properties can be set while there is no host; then there is no grid to
                 ' refresh.
                 If Host IsNot Nothing Then
-                    CType(Host.Control("TGCurrencyRates"), Controls.TreeGrid).RefreshData()
+                    CType(Host.Control("TGCurrencyRates"), OblaTec.BW2Browser.Controls.TreeGrid).RefreshData()
                 End If
             End If
         End Sub
@@ -208,7 +208,7 @@ Namespace Financials
             MyBase.OnControlEvent(sender, e)
             If sender.Name = "TGCurrencyRates" Then
                 If e.Name = "RefreshingData" Then                   ' transfer the currency rates to the currency rates.
-                    Dim table As Tools.Table = CType(sender, Controls.TreeGrid).InnerTable
+                    Dim table As Tools.Table = CType(sender, OblaTec.BW2Browser.Controls.TreeGrid).InnerTable
                     For rowIndex As Integer = 0 To table.RowCount - 1
                         Dim currencyId As Long = CLng(table.GetValue(rowIndex, "Currency_ID"))
                         Dim currencyRate As Decimal = 1D
@@ -234,9 +234,9 @@ Namespace Financials
                 ElseIf e.Name = "BeforeEditCell" Then
                     ' The edit goes through a runtime property, not the cell itself, so
                     ' BeforeStopEdit can use HasChanged to tell whether the rate was touched.
-                    Dim beforeEditCell As Controls.TreeGrid.BeforeEditCell = CType(e, Controls.TreeGrid.BeforeEditCell)
-                    Dim currencyRate As Decimal = CDec(CType(sender, Controls.TreeGrid).InnerTable.GetValue(beforeEditCell.RowIndex, "ExchangeRate"))
-                    Properties("Runtime_Currency_ID").Value = CLng(CType(sender, Controls.TreeGrid).InnerTable.GetValue(beforeEditCell.RowIndex, "Currency_ID"))
+                    Dim beforeEditCell As OblaTec.BW2Browser.Controls.TreeGrid.BeforeEditCell = CType(e, OblaTec.BW2Browser.Controls.TreeGrid.BeforeEditCell)
+                    Dim currencyRate As Decimal = CDec(CType(sender, OblaTec.BW2Browser.Controls.TreeGrid).InnerTable.GetValue(beforeEditCell.RowIndex, "ExchangeRate"))
+                    Properties("Runtime_Currency_ID").Value = CLng(CType(sender, OblaTec.BW2Browser.Controls.TreeGrid).InnerTable.GetValue(beforeEditCell.RowIndex, "Currency_ID"))
                     ' OriginalValue is set to the same value so that HasChanged starts false for
                     ' this edit.
                     Properties("Runtime_Currency_ExchangeRate").OriginalValue = currencyRate
@@ -245,7 +245,7 @@ Namespace Financials
                     beforeEditCell.Handled = True
 
                 ElseIf e.Name = "BeforeStopEdit" Then
-                    Dim beforeStopEdit As Controls.TreeGrid.BeforeStopEdit = CType(e, Controls.TreeGrid.BeforeStopEdit)
+                    Dim beforeStopEdit As OblaTec.BW2Browser.Controls.TreeGrid.BeforeStopEdit = CType(e, OblaTec.BW2Browser.Controls.TreeGrid.BeforeStopEdit)
                     ' An edit that leaves the value unchanged records nothing.
                     If Properties("Runtime_Currency_ExchangeRate").HasChanged Then
                         Dim currencyId As Long = CLng(Properties("Runtime_Currency_ID").Value)
@@ -264,7 +264,7 @@ Namespace Financials
                                 m_CurrencyRateCorrections(currencyId) = correctedExchangeRate
                             End If
                         End If
-                        CType(sender, Controls.TreeGrid).RefreshData()
+                        CType(sender, OblaTec.BW2Browser.Controls.TreeGrid).RefreshData()
                     End If
                     ' Detaches the edit property from the cell.
                     beforeStopEdit.EditProperty = Nothing
@@ -274,12 +274,12 @@ Namespace Financials
                 If e.Name = "Click" Then
                     ' Removes every manual override; the refresh recomputes all rates.
                     m_CurrencyRateCorrections.Clear()
-                    CType(Host.Control("TGCurrencyRates"), Controls.TreeGrid).RefreshData()
+                    CType(Host.Control("TGCurrencyRates"), OblaTec.BW2Browser.Controls.TreeGrid).RefreshData()
                 End If
             ElseIf sender.Name = "btnOk" Then
                 If e.Name = "Click" Then
                     ' fill the currency rates to be used by outer scope
-                    Dim currencyRateTable As Tools.Table = CType(Host.Control("TGCurrencyRates"), Controls.TreeGrid).InnerTable
+                    Dim currencyRateTable As Tools.Table = CType(Host.Control("TGCurrencyRates"), OblaTec.BW2Browser.Controls.TreeGrid).InnerTable
 
                     ' Rebuilt on each OK. Dictionary.Add throws if the grid holds the same
                     ' currency twice.

@@ -204,7 +204,7 @@ Public Class Transfer
         backgroundProcess.SetProgressText($"Transferred {transferred} / {total}. Failed: {failed}")
     End Sub
 
-    Protected Overrides Sub OnPropertyChanged(sender As BusinessObjects.BusinessProperty, OldValue As Object)
+    Protected Overrides Sub OnPropertyChanged(sender As OblaTec.BW2Browser.BusinessObjects.BusinessProperty, OldValue As Object)
         MyBase.OnPropertyChanged(sender, OldValue)
         If sender.Name = "Runtime_FromDate" Then
             ' Moving UpToDate forward keeps the BETWEEN ranges non-empty when FromDate is set

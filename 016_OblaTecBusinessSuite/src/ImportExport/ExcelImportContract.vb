@@ -38,7 +38,7 @@ Public Class ExcelImportContract
         CheckColumnAvailable("SalesDocument_Personnel_ID", message)
     End Sub
 
-    Protected Overrides Sub OnImportItem(dbScript As DBScript, bItem As BusinessObjects.BusinessItem)
+    Protected Overrides Sub OnImportItem(dbScript As DBScript, bItem As OblaTec.BW2Browser.BusinessObjects.BusinessItem)
         MyBase.OnImportItem(dbScript, bItem)
         If bItem.ID = 0 Then
             ' Only newly created contracts are flagged as requiring activation.

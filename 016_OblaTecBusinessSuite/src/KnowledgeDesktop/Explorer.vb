@@ -7,6 +7,7 @@ Imports System.IO
 Imports Nortavex.Business.CRM.Documents
 Imports Nortavex.ContainerFactory
 Imports Nortavex.Utils
+Imports Nortavex
 
 Namespace KnowledgeDesktop
     Partial Public Class Explorer
@@ -14,7 +15,7 @@ Namespace KnowledgeDesktop
 
         Dim m_origViews As Table
         Dim m_currViews As Table
-        Private m_BusinessItemCountManager As Business.Common.IBusinessItemCountManager
+        Private m_BusinessItemCountManager As Nortavex.Business.Common.IBusinessItemCountManager
 
         ''' <summary>
         ''' Row cap for the tag-folder count query and for AddTagFolders.
@@ -434,7 +435,7 @@ Namespace KnowledgeDesktop
             ' SafeInvoke.
             If updateNeeded Then
                 UpdateExplorerData()
-                Dim tgViews As TreeGrid = DirectCast(Host.Control("TGViews"), TreeGrid)
+                Dim tgViews As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(Host.Control("TGViews"), OblaTec.BW2Browser.Controls.TreeGrid)
                 Nortavex.Controls.ControlExtensions.SafeInvoke(Of System.Windows.Forms.Form)(Host.GetForm(), Sub(c)
                                                                                                                 tgViews.RefreshDataLocal()
                                                                                                             End Sub, True)
@@ -958,7 +959,7 @@ Namespace KnowledgeDesktop
         Public Delegate Sub ProcessPickupFileDelegate(filepath As String)
 
         Private WithEvents m_App As Application
-        Private WithEvents m_Portal As Portal
+        Private WithEvents m_Portal As OblaTec.BW2Browser.Portal
 
         Property NeedsRefresh As Boolean = True
         Private m_ReminderNeedsRefresh As Boolean = True
@@ -1000,7 +1001,7 @@ Namespace KnowledgeDesktop
         ''' <summary>
         ''' Non-numeric keys are ignored. The value is either a new count or -1 for a recount.
         ''' </summary>
-        Private Sub CountChanged(key As Object, args As Business.Common.CountChangedEventArgs)
+        Private Sub CountChanged(key As Object, args As Nortavex.Business.Common.CountChangedEventArgs)
 
             If Microsoft.VisualBasic.IsNumeric(key) Then
                 InvalidateCount(CLng(key), args.Count)
@@ -1314,8 +1315,8 @@ Namespace KnowledgeDesktop
             FillStatusBar()
             MyBase.OnLayout()
 
-            Dim treegrids = Me.Host.GetControls().OfType(Of TreeGrid)
-            For Each grid As TreeGrid In treegrids
+            Dim treegrids = Me.Host.GetControls().OfType(Of OblaTec.BW2Browser.Controls.TreeGrid)
+            For Each grid As OblaTec.BW2Browser.Controls.TreeGrid In treegrids
                 grid.SetAlternatingRowBrushColor(System.Drawing.Color.Empty)
             Next
 
@@ -1344,15 +1345,15 @@ Namespace KnowledgeDesktop
 
         End Sub
 
-        Protected Overrides Sub OnControlEvent(sender As Control, e As ControlEventArg)
+        Protected Overrides Sub OnControlEvent(sender As Forms.Control, e As Forms.ControlEventArg)
 
             If sender.Name = "TGViews" Then
                 Select Case e.Name
 
                     Case "OnShowContextMenu"
                         If IsMainExplorer() Then
-                            Dim ev As TreeGrid.OnShowContextMenu = DirectCast(e, TreeGrid.OnShowContextMenu)
-                            Dim tg As TreeGrid = DirectCast(sender, TreeGrid)
+                            Dim ev As OblaTec.BW2Browser.Controls.TreeGrid.OnShowContextMenu = DirectCast(e, OblaTec.BW2Browser.Controls.TreeGrid.OnShowContextMenu)
+                            Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid)
 
                             tg.RowContextMenu = New MenuBar()
 
@@ -1443,7 +1444,7 @@ Namespace KnowledgeDesktop
                             e.Handled = True
                         Else
 
-                            Dim tg As TreeGrid = DirectCast(sender, TreeGrid)
+                            Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid)
 
                             Dim hasChildren As Boolean
                             hasChildren = CBool(tg.InnerTable.GetValue("BW2HasChildren"))
@@ -1479,7 +1480,7 @@ Namespace KnowledgeDesktop
 
 
                     Case "QueryDragStart"
-                        Dim ev As TreeGrid.QueryDragStart = DirectCast(e, TreeGrid.QueryDragStart)
+                        Dim ev As OblaTec.BW2Browser.Controls.TreeGrid.QueryDragStart = DirectCast(e, OblaTec.BW2Browser.Controls.TreeGrid.QueryDragStart)
 
                         ' Only view items can be dragged.
                         If ev.DragSource_BOID <> Business.Constants.Common.Objects.View.Id Then
@@ -1488,7 +1489,7 @@ Namespace KnowledgeDesktop
                         End If
 
                     Case "DragEnter"
-                        Dim ev As TreeGrid.DragEnter = DirectCast(e, TreeGrid.DragEnter)
+                        Dim ev As OblaTec.BW2Browser.Controls.TreeGrid.DragEnter = DirectCast(e, OblaTec.BW2Browser.Controls.TreeGrid.DragEnter)
 
                         If ev.DropTarget_BOID <> Portal.ConfigurationInfo.BusinessObjectInfos("bcf2916f-f503-4b9a-8305-edb57c68322f").ID Then
                             ev.DropEffect = System.Windows.Forms.DragDropEffects.None
@@ -1496,7 +1497,7 @@ Namespace KnowledgeDesktop
                         End If
 
                     Case "DragOver"
-                        Dim ev As TreeGrid.DragOverEvent = DirectCast(e, TreeGrid.DragOverEvent)
+                        Dim ev As OblaTec.BW2Browser.Controls.TreeGrid.DragOverEvent = DirectCast(e, OblaTec.BW2Browser.Controls.TreeGrid.DragOverEvent)
                         If ev.DropTarget_BOID = Business.Constants.Common.Objects.Tag.Id OrElse ev.DropTarget_BOID = Business.Constants.Common.Objects.PersonalTag.Id Then
                             ' Copy is offered on tag targets only when the data carries a grid
                             ' selection from this portal instance.
@@ -1505,7 +1506,7 @@ Namespace KnowledgeDesktop
                             End If
                         End If
                     Case "DragDrop"
-                        Dim ev As TreeGrid.DragDropEvent = DirectCast(e, TreeGrid.DragDropEvent)
+                        Dim ev As OblaTec.BW2Browser.Controls.TreeGrid.DragDropEvent = DirectCast(e, OblaTec.BW2Browser.Controls.TreeGrid.DragDropEvent)
                         If ev.DropTarget_BOID = Business.Constants.Common.Objects.Tag.Id OrElse ev.DropTarget_BOID = Business.Constants.Common.Objects.PersonalTag.Id Then
                             HandleTagDragAndDropEvent(sender, e)
                         ElseIf ev.DropTarget_BOID <> Business.Constants.Common.Objects.View.Id Then
@@ -1517,7 +1518,7 @@ Namespace KnowledgeDesktop
 
                     Case "SelectRow"
                         Try
-                            Dim tg As TreeGrid = DirectCast(sender, TreeGrid)
+                            Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid)
 
                             If tg.Active Then
 
@@ -1546,7 +1547,7 @@ Namespace KnowledgeDesktop
                             Portal.Trace.Log(bwe, Me)
                         End Try
                     Case "RefreshingData"
-                        Dim ev As TreeGrid.RefreshingData = DirectCast(e, TreeGrid.RefreshingData)
+                        Dim ev As OblaTec.BW2Browser.Controls.TreeGrid.RefreshingData = DirectCast(e, OblaTec.BW2Browser.Controls.TreeGrid.RefreshingData)
 
                         SyncLock Me
                             ' Before the first build, the grid gets an empty table, and
@@ -1580,11 +1581,11 @@ Namespace KnowledgeDesktop
         ''' dragged items' kind, and existing relations are read in the same batch. The Finally
         ''' hides the progress bar on every path, early returns included.
         ''' </summary>
-        Protected Overridable Sub HandleTagDragAndDropEvent(sender As Control, e As ControlEventArg)
-            Dim tg As TreeGrid = DirectCast(sender, TreeGrid)
+        Protected Overridable Sub HandleTagDragAndDropEvent(sender As Forms.Control, e As Forms.ControlEventArg)
+            Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid)
 
-            If TypeOf e Is TreeGrid.DragDropEvent Then
-                Dim ev As TreeGrid.DragDropEvent = DirectCast(e, TreeGrid.DragDropEvent)
+            If TypeOf e Is OblaTec.BW2Browser.Controls.TreeGrid.DragDropEvent Then
+                Dim ev As OblaTec.BW2Browser.Controls.TreeGrid.DragDropEvent = DirectCast(e, OblaTec.BW2Browser.Controls.TreeGrid.DragDropEvent)
                 Dim tagItemId As Long = ev.DropTarget_ID
                 Dim tagItemBoid As Long = ev.DropTarget_BOID
 
@@ -1685,7 +1686,7 @@ Namespace KnowledgeDesktop
 
         Public Property AutoFocusHost As Boolean = True
 
-        Protected Overridable Sub OnAfterViewSelected(host As FormHost)
+        Protected Overridable Sub OnAfterViewSelected(host As Forms.FormHost)
             'This function is called after the a view has been selected and the host has been populated
 
             'get the menu provider if available from the Businessitem
@@ -1699,8 +1700,8 @@ Namespace KnowledgeDesktop
                 'check if a treegrid has a ribbonmenukey assigned
                 If xbmp Is Nothing Then
                     For Each c As Control In host.GetControls
-                        If TypeOf c Is TreeGrid Then
-                            Dim tg As TreeGrid = DirectCast(c, TreeGrid)
+                        If TypeOf c Is OblaTec.BW2Browser.Controls.TreeGrid Then
+                            Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(c, OblaTec.BW2Browser.Controls.TreeGrid)
                             If Not String.IsNullOrEmpty(tg.RibbonMenuKeys) Then
                                 xbmp = New Controls.TreeGridMenuProvider(tg)
                                 Exit For
@@ -1721,7 +1722,7 @@ Namespace KnowledgeDesktop
         End Sub
 
         Public Overridable Sub OnRefreshExplorer()
-            DirectCast(Host.Control("TGViews"), TreeGrid).InvalidateData()
+            DirectCast(Host.Control("TGViews"), OblaTec.BW2Browser.Controls.TreeGrid).InvalidateData()
         End Sub
 
         Public Overridable Sub OnSetStartupSelection()
@@ -1839,7 +1840,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         ''' are collected; other children are left in place. A child whose stored BOID differs from
         ''' the grid's, or cannot be read, is skipped.
         ''' </summary>
-        Public Sub RemoveSecurely(tg As TreeGrid, rowindex As Integer, toDelete As ArrayList)
+        Public Sub RemoveSecurely(tg As Controls.TreeGrid, rowindex As Integer, toDelete As ArrayList)
             Dim folderBoid As Long = Business.Constants.Common.Objects.View.Id
             Dim groupBoid As Long = Portal.GetItemIDbyGUID("350ff960-5e71-46cf-9303-53de156c44ed")
 
@@ -2624,7 +2625,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         <BW2Browser.BusinessObjects.CallableAction(CallableActionMode.System)>
         Public Sub ShowInbox()
             Try
-                Dim tbd As TreeGrid = CType(Me.Host.Control("TGViews"), TreeGrid)
+                Dim tbd As OblaTec.BW2Browser.Controls.TreeGrid = CType(Me.Host.Control("TGViews"), OblaTec.BW2Browser.Controls.TreeGrid)
                 ' The inbox is found by its picture name. If no row has it, the lookup throws, the
                 ' exception is swallowed and the selection stays unchanged.
                 Dim intViewID As Integer = tbd.InnerTable.GetRowIndex("folder_inbox", "View_Picturename")
@@ -3010,7 +3011,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         ''' <summary>
         ''' Returns Nothing when the control is missing.
         ''' </summary>
-        Protected ReadOnly Property ContentHost() As FormHost
+        Protected ReadOnly Property ContentHost() As Forms.FormHost
             Get
                 Try
                     Return CType(Me.Host.Control("FormHostView"), FormHost)

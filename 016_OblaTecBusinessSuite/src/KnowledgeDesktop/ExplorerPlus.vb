@@ -767,7 +767,7 @@ Public Class ExplorerPlus
             ' height plus a 5 pixel gap. For example, container 600, tree Y 40 and height 120 give
             ' tree height 600-40-120-5=435 and favourites Y 40+435+5=480.
             Dim nHeight As Integer = Math.Max(FavoritesTG.GetCalculatedHeight, 50)
-            BaseTG.Size = New Drawing.Size(BaseTG.Size.Width, BaseTG.Container.Height - BaseTG.Position.Y - nHeight - 5)
+            BaseTG.Size = New System.Drawing.Size(BaseTG.Size.Width, BaseTG.Container.Height - BaseTG.Position.Y - nHeight - 5)
 
             '2019-02-20  TFS248866  Favoriten im Knowledgedesktop Drag and Drop auch unter den Eintraegen
             ' Dragging any explorer item on the favorites grid should be allowed althought the favorites grid can hold no child elements.
@@ -777,12 +777,12 @@ Public Class ExplorerPlus
             If nHeight > FavoritesTG.Size.Height Then
                 ' When the grid grows it is moved first and then sized; when it shrinks the order
                 ' is reversed. Both branches end at the same position and size.
-                FavoritesTG.Position = New Drawing.Point(BaseTG.Position.X, BaseTG.Position.Y + BaseTG.Size.Height + 5)
-                FavoritesTG.Size = New Drawing.Size(BaseTG.Size.Width, nHeight)
+                FavoritesTG.Position = New System.Drawing.Point(BaseTG.Position.X, BaseTG.Position.Y + BaseTG.Size.Height + 5)
+                FavoritesTG.Size = New System.Drawing.Size(BaseTG.Size.Width, nHeight)
             Else
-                FavoritesTG.Size = New Drawing.Size(BaseTG.Size.Width, nHeight)
+                FavoritesTG.Size = New System.Drawing.Size(BaseTG.Size.Width, nHeight)
 
-                FavoritesTG.Position = New Drawing.Point(BaseTG.Position.X, BaseTG.Position.Y + BaseTG.Size.Height + 5)
+                FavoritesTG.Position = New System.Drawing.Point(BaseTG.Position.X, BaseTG.Position.Y + BaseTG.Size.Height + 5)
 
             End If
         Finally

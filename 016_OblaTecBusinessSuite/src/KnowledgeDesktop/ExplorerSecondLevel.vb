@@ -34,26 +34,26 @@ Public Class ExplorerSecondLevel
   ''' <summary>
   ''' Only the TGViews grid is handled; other controls are ignored.
   ''' </summary>
-  Protected Overrides Sub OnControlEvent(ByVal sender As Forms.Control, ByVal e As BW2Browser.Forms.ControlEventArg)
+  Protected Overrides Sub OnControlEvent(ByVal sender As OblaTec.BW2Browser.Forms.Control, ByVal e As BW2Browser.Forms.ControlEventArg)
 
     If sender.Name = "TGViews" Then
       Select Case e.Name
-        Case Forms.Control.DataRefreshingEventName
+        Case OblaTec.BW2Browser.Forms.Control.DataRefreshingEventName
 					' The table comes from the explorer's structure update, so without an Explorer
 					' start item the default refresh is left to run.
 					If Application.StartItem Is Nothing OrElse Not TypeOf Application.StartItem Is Explorer Then Exit Sub
-          Dim DataRefresh As Controls.TreeGrid.RefreshingData = e
+          Dim DataRefresh As OblaTec.BW2Browser.Controls.TreeGrid.RefreshingData = e
           DataRefresh.Table = m_table
           ' Handled stops the grid from loading its own data.
           DataRefresh.Handled = True
         Case Control.SelectedRowChangedEventName
           Try
-            Dim TGrid As Controls.TreeGrid = sender
+            Dim TGrid As OblaTec.BW2Browser.Controls.TreeGrid = sender
             Dim OpenItemID As Long = 0
             If TGrid.InnerTable.Columns.Exists("View_Open_Item_ID") Then
               OpenItemID = TGrid.InnerTable.GetValue("View_Open_Item_ID")
             End If
-            Dim Host As Forms.FormHost
+            Dim Host As OblaTec.BW2Browser.Forms.FormHost
             Try
               Host = Me.Host.Control("FormHostView")
             Catch
@@ -149,7 +149,7 @@ Public Class ExplorerView
     Properties("View_CountSQL").FindControl().ContainsSQL = True
   End Sub
 
-  Public Overrides Sub OnCollectIntelliSenseItems(ByVal ispp As Forms.IntelliSensePropertyCollector)
+  Public Overrides Sub OnCollectIntelliSenseItems(ByVal ispp As OblaTec.BW2Browser.Forms.IntelliSensePropertyCollector)
     MyBase.OnCollectIntelliSenseItems(ispp)
     Dim name As String
     ispp.AddGroup("Explorer", "Explorer", "")
@@ -171,10 +171,10 @@ Public Class ExplorerView
     End If
   End Sub
 
-  <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Scripting)> _
+  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Scripting)> _
   Public Overridable Sub OpenInNewWindow()
     Try
-      Dim TGrid As Controls.TreeGrid = ActionCallerInfo.CallingObject
+      Dim TGrid As OblaTec.BW2Browser.Controls.TreeGrid = ActionCallerInfo.CallingObject
       Dim OpenItemID As Long = 0
       If TGrid.InnerTable.Columns.Exists("View_Open_Item_ID") Then
         OpenItemID = TGrid.InnerTable.GetValue("View_Open_Item_ID")
@@ -199,7 +199,7 @@ Public Class ExplorerView
   ''' With a nonzero SubStructureID another second level is opened for it; otherwise the view's item
   ''' is opened, or created from ViewBOID when no OpenItemID is given.
   ''' </summary>
-  Friend Shared Sub OpenInHost(ByVal StartItem As Businessobjects.BusinessItem, ByVal targetHost As Forms.FormHost, ByVal ViewID As Long, ByVal ViewBOID As Long, Optional ByVal OpenItemID As Long = 0, Optional ByVal SubStructureID As Long = 0, Optional ByVal title As String = "", Optional ByVal picturename As String = "", Optional ByVal AllowUserFilter As Boolean = False)
+  Friend Shared Sub OpenInHost(ByVal StartItem As OblaTec.BW2Browser.BusinessObjects.BusinessItem, ByVal targetHost As OblaTec.BW2Browser.Forms.FormHost, ByVal ViewID As Long, ByVal ViewBOID As Long, Optional ByVal OpenItemID As Long = 0, Optional ByVal SubStructureID As Long = 0, Optional ByVal title As String = "", Optional ByVal picturename As String = "", Optional ByVal AllowUserFilter As Boolean = False)
 
 
     If SubStructureID <> 0 Then
@@ -273,8 +273,8 @@ Public Class ExplorerView
 
     If Not targetHost Is Nothing Then
       targetHost.CurrentCaption = title
-      If TypeOf targetHost Is Forms.ExtendedFormHost Then
-        CType(targetHost, Forms.ExtendedFormHost).CurrentIcon = StartItem.GetIcon(picturename)
+      If TypeOf targetHost Is OblaTec.BW2Browser.Forms.ExtendedFormHost Then
+        CType(targetHost, OblaTec.BW2Browser.Forms.ExtendedFormHost).CurrentIcon = StartItem.GetIcon(picturename)
       End If
     End If
   End Sub
@@ -285,7 +285,7 @@ Public Class ExplorerView
   ''' </summary>
   Private Shared Sub AddCustomFilterButton(ByVal host As FormHost)
     Dim target As IFilterableControl = Nothing
-    For Each item As Forms.Control In host.GetControls
+    For Each item As OblaTec.BW2Browser.Forms.Control In host.GetControls
       If Not item.Name.StartsWith("_") AndAlso TypeOf item Is IFilterableControl Then
         If target Is Nothing Then
           target = item
@@ -295,7 +295,7 @@ Public Class ExplorerView
       End If
     Next
     If Not target Is Nothing Then
-      Dim tb As Controls.ToolBar = target.FilterToolbar
+      Dim tb As OblaTec.BW2Browser.Controls.ToolBar = target.FilterToolbar
       If Not tb Is Nothing Then
         Dim p As Integer = tb.AddCell(False)
         Dim mnu As MenuItem = host.BusinessItem.Menus.Add("AddCustomFilter", "AddCustomFilter", "folder_filter_new", "")
@@ -317,11 +317,11 @@ Public Class ExplorerView
   ''' <summary>
   ''' The handlers are shared, so they are removed here to let the disposed filter go.
   ''' </summary>
-  Private Shared Sub HandleFilterDisposed(ByVal filter As Forms.Filters)
+  Private Shared Sub HandleFilterDisposed(ByVal filter As OblaTec.BW2Browser.Forms.Filters)
     RemoveHandler filter.FilterSelectionChanged, AddressOf HandleFilterSelectionChanged
     RemoveHandler filter.Disposed, AddressOf HandleFilterDisposed
   End Sub
-  Private Shared Sub HandleFilterSelectionChanged(ByVal filter As Forms.Filters)
+  Private Shared Sub HandleFilterSelectionChanged(ByVal filter As OblaTec.BW2Browser.Forms.Filters)
     Try
       ' The button is enabled only while the filter has selected SQL, so an empty filter cannot be
       ' saved.
@@ -335,7 +335,7 @@ Public Class ExplorerView
   ''' tied to the view ID stored on the menu.
   ''' </summary>
   Private Shared Shadows Sub MenuItemClick(ByVal sender As MenuItem, ByVal button As System.Windows.Forms.MouseButtons)
-    Dim target As Forms.Control = sender.CustomData("Control")
+    Dim target As OblaTec.BW2Browser.Forms.Control = sender.CustomData("Control")
     Dim filter_sf As IFilterableControl = sender.CustomData("Control")
     Dim name_init As String = filter_sf.Filters.GetSelectedCaption()
     Dim p As OblaTec.BW2Browser.Portal = target.Container.ControlDataProvider.Portal
@@ -358,9 +358,9 @@ Public Class ExplorerView
       ' The custom view is already saved here, so a failure while selecting it in the explorer is
       ' ignored and does not undo the save.
       Try
-        Dim host As Forms.FormHost = p.Application.StartItem.Host
+        Dim host As OblaTec.BW2Browser.Forms.FormHost = p.Application.StartItem.Host
         If host Is Nothing Then Exit Sub
-        Dim view_host As Forms.FormHost = host.Control("FormHostView")
+        Dim view_host As OblaTec.BW2Browser.Forms.FormHost = host.Control("FormHostView")
         If Not view_host.BusinessItem.Properties.Exists("Runtime_Selected_View_ID") Then
           view_host.BusinessItem.Properties.Add("Runtime_Selected_View_ID", BusinessProperty.BusinessPropertyDataTypeEnum.TypeIntegerValue, True, PropertyInfo.ContentType.Guessed)
         End If
@@ -390,17 +390,17 @@ End Class
 Public Class ExplorerViewFilter
   Inherits OblaTec.BW2Browser.BusinessObjects.BusinessItem
 
-  <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Scripting)> _
+  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Scripting)> _
   Public Overridable Sub RemoveCustomFilter()
     DeleteWithQuestion()
   End Sub
 
-  <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Scripting)> _
+  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Scripting)> _
   Public Overridable Sub EditCustomFilter()
     Show()
   End Sub
 
-  <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Scripting)> _
+  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Scripting)> _
     Public Overridable Sub RenameCustomFilter()
         Dim result As String = InputBox("RenameView", "businessobject_350ff960-5e71-46cf-9303-53de156c44ed", "msgbox2", Properties("ViewFilter_Name").Value, Nothing)
         ' An empty answer leaves the name unchanged.

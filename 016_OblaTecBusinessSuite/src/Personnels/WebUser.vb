@@ -197,7 +197,7 @@ Namespace Personnels
 		Protected Overrides Sub OnControlEvent(sender As Forms.Control, e As Forms.ControlEventArg)
 			MyBase.OnControlEvent(sender, e)
 			If sender.Name = "TGUserGroupRoles" Then
-				Dim tg = DirectCast(sender, Controls.TreeGrid)
+				Dim tg = DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid)
 				Select Case e.Name
 					Case "RefreshingData"
 						RefeshWebRolesGrid()

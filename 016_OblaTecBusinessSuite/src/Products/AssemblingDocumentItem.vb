@@ -11,7 +11,7 @@ Imports Nortavex.BW2Client.BusinessObjects
 Namespace Products
 
     Public Class AssemblingDocumentItem
-        Inherits Nortavex.BW2Client.BusinessObjects.BusinessSuiteBase
+        Inherits OblaTec.BusinessSuite.BusinessSuiteBase
 
 #Region " Initialisation "
 

@@ -257,7 +257,7 @@ Namespace Products
             Catalog.AddCatalogPreview(Catalogs.Export.Dialog.DialogType.CD, sharedactions, ItemID, boi)
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableActionAttribute(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.FromCode)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.FromCode)>
         Public Sub CopyProductFamily()
             ' Every write goes into one DBScript inside a transaction, and nothing reaches the
             ' database until dbs.Execute at the end. A failure before that point leaves no partial
@@ -353,7 +353,7 @@ Namespace Products
             End Try
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableActionAttribute(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.FromCode)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.FromCode)>
         Public Sub CopyProductFamilyWizard()
             Dim cpi As BusinessItem = Me.CreateItem("028715fc-c55a-47b3-ac4c-f12bcd7e37b2")
 

@@ -441,7 +441,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 								' The move is written in its own committed transaction and then
 								' the grid is reloaded from the database.
 								e.Handled = True
-								Dim tg As TreeGrid = DirectCast(sender, TreeGrid)
+								Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid)
 								Dim ht As HierarchicalTableTool = New HierarchicalTableTool(tg)
 								Using dbs = Portal.CreateDBScript
 									dbs.AddBeginTransaction()
@@ -773,7 +773,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 				If m_TaskStructureInvalidated Then
 					m_TaskStructureInvalidated = False
 					If Me.Host.Control("TGProjectsTasks") IsNot Nothing Then
-						DirectCast(Me.Host.Control("TGProjectsTasks"), Controls.TreeGrid).RefreshData()
+						DirectCast(Me.Host.Control("TGProjectsTasks"), OblaTec.BW2Browser.Controls.TreeGrid).RefreshData()
 					End If
 				End If
 			Catch
@@ -1033,16 +1033,16 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 
 			' A Nothing reason means a full sync, so the task grid is reloaded as well.
 			If reason Is Nothing Then
-				Dim tgProjectsTasks As TreeGrid = DirectCast(Host.Control("TGProjectsTasks"), TreeGrid)
+				Dim tgProjectsTasks As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(Host.Control("TGProjectsTasks"), OblaTec.BW2Browser.Controls.TreeGrid)
 				If tgProjectsTasks IsNot Nothing Then tgProjectsTasks.RefreshData()
 			End If
 			Try
 				If reason Is Nothing OrElse reason.Name = "Project_Status_Dimension_ID" Then
-					Dim tgServices As TreeGrid = CType(Host.Control("TGServices"), TreeGrid)
+					Dim tgServices As OblaTec.BW2Browser.Controls.TreeGrid = CType(Host.Control("TGServices"), OblaTec.BW2Browser.Controls.TreeGrid)
 					' The services grid is editable only when the status dimension has CustomBit02
 					' set. The customer service grid uses CustomBit01.
 					If tgServices IsNot Nothing Then tgServices.ReadOnly = (Portal.Cache.GetItemID(CLng(Properties("Project_Status_Dimension_ID").Value), "[{Dimension_CustomBit02}]") = 0)
-					tgServices = CType(Host.Control("TGCustomerService"), TreeGrid)
+					tgServices = CType(Host.Control("TGCustomerService"), OblaTec.BW2Browser.Controls.TreeGrid)
 					If tgServices IsNot Nothing Then tgServices.ReadOnly = (Portal.Cache.GetItemID(CLng(Properties("Project_Status_Dimension_ID").Value), "[{Dimension_CustomBit01}]") = 0)
 				End If
 			Catch
@@ -1299,7 +1299,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 			Try
 				Dim ctl As OblaTec.BW2Browser.Forms.Control = Host.Control("TGMembers")
 				If ctl IsNot Nothing Then
-					Dim tgMembers As TreeGrid = CType(ctl, TreeGrid)
+					Dim tgMembers As OblaTec.BW2Browser.Controls.TreeGrid = CType(ctl, OblaTec.BW2Browser.Controls.TreeGrid)
 					If Not (tgMembers.ToolBar.Exists("AddMembers:Manager")) Then
 						' Append the AddManager button if not already present
 						Dim iPos As Integer = tgMembers.ToolBar.AddCell(False)
@@ -1319,7 +1319,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 		Private Sub ConfigureCreateMemberButtons(ByVal sender As Control, ByVal e As ControlEventArg)
 			Dim newItemMenu As QueryMenuItemEnabled = CType(e, QueryMenuItemEnabled)
 			If newItemMenu.Key = "Custom" Then
-				Dim ctlProjectMembers As TreeGrid = CType(sender, TreeGrid)
+				Dim ctlProjectMembers As OblaTec.BW2Browser.Controls.TreeGrid = CType(sender, OblaTec.BW2Browser.Controls.TreeGrid)
 				' Add the 'AddMember' header if not already present
 				If Not ctlProjectMembers.ToolBar.Exists("AddMembersTest") Then
 					' The disabled "AddMembersTest" cell marks that the buttons were added, so
@@ -1342,7 +1342,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 		Private Sub AddMembers(ByVal Key As String)
 			If Not Me.ReadOnly Then
 
-				Dim treeGridMembers As TreeGrid = CType(Host.Control("TGMembers"), TreeGrid)
+				Dim treeGridMembers As OblaTec.BW2Browser.Controls.TreeGrid = CType(Host.Control("TGMembers"), OblaTec.BW2Browser.Controls.TreeGrid)
 				Dim members() As Long = Nothing
 				Dim btn As MessageBoxButton = MessageBoxButton.OK
 				Dim addManagers As Boolean = False

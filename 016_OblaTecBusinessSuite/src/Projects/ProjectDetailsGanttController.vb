@@ -271,8 +271,8 @@ Public Class ProjectDetailsGanttController
         ''' <summary>
         ''' Project bounds come from the owner's current, possibly unsaved, property values.
         ''' </summary>
-        Public Function LoadProject() As Project Implements ITaskDispositionLoader.LoadProject
-            Return New Project(New ItemUniqueId(m_biProject.ID, m_biProject.BusinessObject.ID), CDate(m_biProject.Properties("Project_DateStart").Value), CDate(m_biProject.Properties("Project_DateEnd").Value))
+        Public Function LoadProject() As Nortavex.Business.Projects.Disposition.Project Implements ITaskDispositionLoader.LoadProject
+            Return New Nortavex.Business.Projects.Disposition.Project(New ItemUniqueId(m_biProject.ID, m_biProject.BusinessObject.ID), CDate(m_biProject.Properties("Project_DateStart").Value), CDate(m_biProject.Properties("Project_DateEnd").Value))
         End Function
         Public Function LoadTasks() As IList(Of TaskInfo) Implements ITaskDispositionLoader.LoadTasks
             Dim lst = New List(Of TaskInfo)

@@ -272,9 +272,9 @@ Namespace Purchase
 
 		Protected Overrides Sub OnControlEvent(sender As Forms.Control, e As Forms.ControlEventArg)
 			' Only the account, company, site and project rows get a selection menu.
-			If sender.Name = "TGHeader" AndAlso TypeOf e Is Controls.TreeGrid.OnShowPopupMenu Then
+			If sender.Name = "TGHeader" AndAlso TypeOf e Is OblaTec.BW2Browser.Controls.TreeGrid.OnShowPopupMenu Then
 				Dim tg As TreeGrid = CType(sender, TreeGrid)
-				Dim args As Controls.TreeGrid.OnShowPopupMenu = CType(e, Controls.TreeGrid.OnShowPopupMenu)
+				Dim args As OblaTec.BW2Browser.Controls.TreeGrid.OnShowPopupMenu = CType(e, OblaTec.BW2Browser.Controls.TreeGrid.OnShowPopupMenu)
 				If args.RowIndex > -1 AndAlso args.RowIndex < tg.InnerTable.RowCount Then
 					Dim fieldName = CStr(tg.InnerTable.GetValue(args.RowIndex, "Field_Code"))
 					If "Company_ID".Equals(fieldName, StringComparison.InvariantCultureIgnoreCase) Then
@@ -291,12 +291,12 @@ Namespace Purchase
 						args.MenuBar.Add(Menus("SelectProject"))
 					End If
 				End If
-			ElseIf sender.Name = "TGLines" AndAlso TypeOf e Is Controls.TreeGrid.OnShowPopupMenu Then
+			ElseIf sender.Name = "TGLines" AndAlso TypeOf e Is OblaTec.BW2Browser.Controls.TreeGrid.OnShowPopupMenu Then
 				' In account mode the single summary line is bound to the account product, so no
 				' product menu is offered.
 				If Not m_UseAccountPurchaseProductID Then
 					Dim tg As TreeGrid = CType(sender, TreeGrid)
-					Dim args = CType(e, Controls.TreeGrid.OnShowPopupMenu)
+					Dim args = CType(e, OblaTec.BW2Browser.Controls.TreeGrid.OnShowPopupMenu)
 					If args.RowIndex > -1 AndAlso args.RowIndex < tg.InnerTable.RowCount Then
 						args.MenuBar.AddSeparator()
 						args.MenuBar.Add(Menus("SelectProduct"))

@@ -233,9 +233,9 @@ Namespace Search
         'resize controls
         Dim ShiftSize = ScrollHeight - m_TitleControl.Size.Height
         If ShiftSize <> 0 Then
-          m_TitleControl.Size = New Drawing.Size(m_TitleControl.Size.Width, ScrollHeight)
-          detailsControl.Size = New Drawing.Size(detailsControl.Size.Width, detailsControl.Size.Height - ShiftSize)
-          detailsControl.Position = New Drawing.Point(detailsControl.Position.X, detailsControl.Position.Y + ShiftSize)
+          m_TitleControl.Size = New System.Drawing.Size(m_TitleControl.Size.Width, ScrollHeight)
+          detailsControl.Size = New System.Drawing.Size(detailsControl.Size.Width, detailsControl.Size.Height - ShiftSize)
+          detailsControl.Position = New System.Drawing.Point(detailsControl.Position.X, detailsControl.Position.Y + ShiftSize)
         End If
 
       Catch ex As Exception      ' the title may be rearranged to several tables and scrollrectangle would later only give the first table.

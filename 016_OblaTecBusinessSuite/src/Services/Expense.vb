@@ -583,7 +583,7 @@ Namespace Services
             MyBase.OnControlEvent(sender, e)
 
             If sender.Name = "TGDocuments" AndAlso TypeOf (e) Is OnShowPopupMenu Then
-                Dim anExpenseDocumentsTree As TreeGrid = CType(sender, TreeGrid)
+                Dim anExpenseDocumentsTree As OblaTec.BW2Browser.Controls.TreeGrid = CType(sender, OblaTec.BW2Browser.Controls.TreeGrid)
                 Dim anArgs As OnShowPopupMenu = CType(e, OnShowPopupMenu)
 
                 ' Added only when a real row was clicked, at menu position 1.
@@ -598,7 +598,7 @@ Namespace Services
             MyBase.OnMenuItemClick(Key, button)
             Select Case Key
                 Case AssignDocumentLinkRoleActionKey
-                    Dim anExpenseDocumentsTree As TreeGrid = CType(Host.Control("TGDocuments"), TreeGrid)
+                    Dim anExpenseDocumentsTree As OblaTec.BW2Browser.Controls.TreeGrid = CType(Host.Control("TGDocuments"), OblaTec.BW2Browser.Controls.TreeGrid)
 
                     SetDocumentLinkRole(anExpenseDocumentsTree)
 

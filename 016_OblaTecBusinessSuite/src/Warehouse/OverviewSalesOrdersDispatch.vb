@@ -230,7 +230,7 @@ Public Class OverviewSalesOrdersDispatch
                         "SetStatusShipping"}
     End Function
 
-    Public Function GetOwnerBusinessObjectGuid() As String
+    Public Function GetOwnerBusinessObjectGuid() As String Implements IMenuProvider.GetOwnerBusinessObjectGuid
         Return MyBase.BusinessObject.GUID
     End Function
 

@@ -55,8 +55,8 @@ Namespace Warehouse
             MyBase.OnControlEvent(sender, e)
 
             If sender.Name = "TreeGridSearchResult" Then
-                If TypeOf e Is Controls.TreeGrid.QueryNewItemMember Then
-                    With CType(e, Controls.TreeGrid.QueryNewItemMember)
+                If TypeOf e Is OblaTec.BW2Browser.Controls.TreeGrid.QueryNewItemMember Then
+                    With CType(e, OblaTec.BW2Browser.Controls.TreeGrid.QueryNewItemMember)
                         ' The grid offers only this one entry for creating new rows.
                         .NewItemMembers = {Menus("d2fd71e9-0b3c-4034-be4f-813c62e54ca8")}
                         .Handled = True

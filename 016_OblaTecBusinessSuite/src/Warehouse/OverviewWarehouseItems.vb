@@ -176,7 +176,7 @@ Namespace Warehouse
         ''' access.
         ''' </summary>
         Private Class DisassembledBom
-            Inherits Order
+            Inherits ReceiveOnWarehouse.Order
 
             Private tbWarehouseLines As Table
             Private lineIndex As Integer
@@ -614,7 +614,7 @@ Namespace Warehouse
             RaiseEvent MenuChanged(Me, args)
         End Sub
 
-        Public Function GetMenus() As System.Collections.Generic.IEnumerable(Of Tools.MenuItem) Implements Controls.IMenuProvider.GetMenus
+        Public Function GetMenus() As System.Collections.Generic.IEnumerable(Of Tools.MenuItem) Implements OblaTec.BW2Browser.Controls.IMenuProvider.GetMenus
             Dim l As New List(Of MenuItem)
             l.AddRange(m_TGMenuProvider.GetMenus())
 
@@ -630,8 +630,8 @@ Namespace Warehouse
             Return l
         End Function
 
-        Public Event MenuChanged(ByVal sender As Object, ByVal args As System.EventArgs) Implements Controls.IMenuProvider.MenuChanged
-        Public Function GetSupportedMenuKeys() As System.Collections.Generic.IEnumerable(Of String) Implements Controls.IMenuProvider.GetSupportedMenuKeys
+        Public Event MenuChanged(ByVal sender As Object, ByVal args As System.EventArgs) Implements OblaTec.BW2Browser.Controls.IMenuProvider.MenuChanged
+        Public Function GetSupportedMenuKeys() As System.Collections.Generic.IEnumerable(Of String) Implements OblaTec.BW2Browser.Controls.IMenuProvider.GetSupportedMenuKeys
             Dim l As New List(Of String)
             l.AddRange(m_TGMenuProvider.GetSupportedMenuKeys())
             l.AddRange(New String() {
@@ -642,7 +642,7 @@ Namespace Warehouse
             Return l
         End Function
 
-        Public Function GetOwnerBusinessObjectGuid() As String
+        Public Function GetOwnerBusinessObjectGuid() As String Implements OblaTec.BW2Browser.Controls.IMenuProvider.GetOwnerBusinessObjectGuid
             Return BusinessObject.GUID
         End Function
 #End Region

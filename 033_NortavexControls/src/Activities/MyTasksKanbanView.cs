@@ -1,4 +1,3 @@
-using Nortavex.Controls.Dashboard.ViewControllers;
 using DevExpress.XtraGrid.Columns;
 using System;
 using System.Collections;
@@ -10,12 +9,10 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Pages;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls.MenuActions;
 using Nortavex.Controls.MenuActions.MenuItem;
-using Nortavex.ControlsWrappers;
 using DevExpress.Utils;
 using DevExpress.XtraBars;
 using DevExpress.XtraEditors;

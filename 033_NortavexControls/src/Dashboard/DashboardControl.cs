@@ -20,7 +20,6 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Controls.Dashboard.DataSource;
-using Nortavex.Controls.Library.Winforms;
 using Application = OblaTec.BW2Browser.Forms.Application;
 using ToolBar = OblaTec.BW2Browser.Controls.ToolBar;
 

@@ -10,7 +10,6 @@ using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls.BW2Control;
 using Nortavex.Controls.MenuActions;
 using Nortavex.DocumentServer;
-using Nortavex.Shared.DependencyInjection;
 using Nortavex.Utils;
 
 namespace Nortavex.Controls.Explorer

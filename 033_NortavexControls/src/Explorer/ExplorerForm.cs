@@ -2,7 +2,6 @@ namespace Nortavex.Controls.Explorer
 {
     using OblaTec.BW2Browser;
     using OblaTec.BW2Global;
-    using OblaTec.Controls;
     using DevExpress.LookAndFeel;
     using DevExpress.Skins.XtraForm;
     using DevExpress.Utils;

@@ -5,7 +5,6 @@ using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using Nortavex.BW2Client.Extensions.MenuActions;
 using Nortavex.Controls.Explorer.NotificationCenter;
-using Nortavex.Shared;
 using Nortavex.Utils;
 
 // ReSharper disable once CheckNamespace

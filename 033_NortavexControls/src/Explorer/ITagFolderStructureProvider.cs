@@ -1,7 +1,6 @@
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Controls.Explorer.Resources;
 
 namespace Nortavex.Controls.Explorer
 {

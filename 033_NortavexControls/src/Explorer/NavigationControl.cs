@@ -1,6 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Drawing;
 using OblaTec.BW2Browser.Forms;
 using DevExpress.Utils;
 using DevExpress.Utils.Drawing;
@@ -20,9 +19,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.BW2Client.Services;
 using Nortavex.Controls.BW2Control;
-using Nortavex.Controls.Controls;
 using Nortavex.Controls.MenuActions.MenuItem;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;

@@ -1,7 +1,6 @@
 using System;
 using Nortavex.Controls;
 using Nortavex.Controls.Explorer;
-using OblaTec.BW2Browser.Sdk;
 using OblaTec.BW2Browser;
 using System.Threading.Tasks;
 

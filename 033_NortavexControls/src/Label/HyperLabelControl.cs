@@ -1,6 +1,5 @@
 using System;
 using System.Diagnostics;
-using Nortavex.Controls.Linking;
 
 namespace Nortavex.Controls.Label
 {

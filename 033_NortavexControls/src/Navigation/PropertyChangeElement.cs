@@ -3,7 +3,6 @@ using DevExpress.Utils.Svg;
 using DevExpress.XtraBars;
 using DevExpress.XtraBars.Ribbon;
 using OblaTec.BW2Browser.Tools;
-using Nortavex.Controls.Theme;
 
 namespace Nortavex.Controls.Navigation
 {

@@ -4,7 +4,6 @@ using System.Windows.Forms;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
 using Nortavex.Controls.Explorer;
-using Nortavex.DocumentServer.Books;
 
 namespace Nortavex.Controls.Preview
 {

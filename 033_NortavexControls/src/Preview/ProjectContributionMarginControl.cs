@@ -20,7 +20,6 @@ using DevExpress.XtraTreeList.Columns;
 
 using DevExpress.XtraTreeList.Nodes;
 
-using Nortavex.Controls.Base;
 
 namespace Nortavex.Controls.Preview;
 

@@ -5,7 +5,6 @@ using DevExpress.XtraEditors;
 using DevExpress.XtraEditors.Controls;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls.Explorer;
-using Nortavex.Controls.Validation;
 using Nortavex.Utils;
 
 namespace Nortavex.Controls.SelectionItem

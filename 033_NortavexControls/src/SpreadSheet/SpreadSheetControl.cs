@@ -2,7 +2,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
-using OblaTec.BW2Browser.Localization;
 using DevExpress.Spreadsheet;
 using DevExpress.XtraSpreadsheet;
 using System;

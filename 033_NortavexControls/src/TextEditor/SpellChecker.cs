@@ -13,7 +13,6 @@ using DevExpress.XtraRichEdit.API.Native;
 using System.Globalization;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessLibrary;
 using OblaTec.BW2Browser.Database;
 using DevExpress.Utils.Zip;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;

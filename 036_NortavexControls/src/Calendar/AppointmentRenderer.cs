@@ -7,7 +7,6 @@ using CalendarControl;
 using DevExpress.Utils;
 using DevExpress.XtraScheduler;
 using DevExpress.XtraScheduler.Drawing;
-using OblaTec.BW2Browser.Extensions;
 using OblaTec.BW2Browser.Settings;
 
 namespace Nortavex.Controls.Calendar

@@ -1,5 +1,4 @@
 using System;
-using BW2Client.Business;
 using DevExpress.XtraScheduler;
 
 namespace Nortavex.Controls.Calendar

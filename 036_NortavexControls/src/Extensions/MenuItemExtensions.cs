@@ -1,4 +1,4 @@
-using OblaTec.SolmeTia.Tools;
+using OblaTec.BW2Browser.Tools;
 
 namespace Nortavex.Controls.Extensions
 {

@@ -9,7 +9,6 @@ using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.StringParser;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Control = OblaTec.BW2Browser.Forms.Control;
@@ -24,7 +23,6 @@ using Nortavex.Controls.Gantt.Helpers;
 using Nortavex.Controls.Helpers;
 using BW2Application = OblaTec.BW2Browser.Application;
 using BW2Portal = OblaTec.BW2Browser.Portal;
-using BW2Trace = OblaTec.BW2Global.Trace;
 
 namespace Nortavex.Controls.Gantt
 {

@@ -4,7 +4,6 @@ namespace Nortavex.Controls.Gantt {
     using global::OblaTec.BW2Browser;
     using global::OblaTec.BW2Browser.Forms;
     using global::Nortavex.Business;
-    using global::Nortavex.Controls.Enumerations;
 
     using System;
     using System.Collections.Generic;

@@ -1,4 +1,4 @@
-using OblaTec.SolmeTia;
+using OblaTec.BW2Browser;
 using System;
 
 namespace Nortavex.Controls.ResourceDisposition

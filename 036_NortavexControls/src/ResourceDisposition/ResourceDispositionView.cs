@@ -6,8 +6,6 @@ using System.Linq;
 using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.Common.Objects;
-using OblaTec.Common.Utils;
 using DevExpress.Utils;
 using DevExpress.Utils.Drawing;
 using DevExpress.Utils.Menu;

@@ -56,7 +56,7 @@ Namespace Financials.Creditors
 
 #Region "Local Declarations"
     Private m_ids As Collections.ArrayList = New Collections.ArrayList
-    Private m_font As Drawing.Font
+    Private m_font As System.Drawing.Font
     Private m_CellNoSaldo As Integer = -1
     Private m_CellNo As Integer = -1
 

@@ -31,7 +31,7 @@ Namespace Financials.Debtors
 			MyBase.New(portal)
 		End Sub
 
-		Public Sub ClearDocuments(parameters As ClearingParameters)
+		Public Sub ClearDocuments(parameters As ClearingParameters) Implements IDebtorClearingService.ClearDocuments
 			ClearDocuments(parameters, Nothing)
 		End Sub
 
@@ -39,7 +39,7 @@ Namespace Financials.Debtors
 		''' With no balance, the selected documents must net to exactly zero. With a balance, the
 		''' difference is booked as additional revenue or a revenue reduction.
 		''' </summary>
-		Public Sub ClearDocuments(parameters As ClearingParameters, balance As OpenBalance)
+		Public Sub ClearDocuments(parameters As ClearingParameters, balance As OpenBalance) Implements IDebtorClearingService.ClearDocuments
 			AssertParametersAreValid(parameters)
 
 			Dim tbDocuments = Portal.GetTable(String.Format("SELECT SalesDocument_ID, SalesDocument_BOID

@@ -19,7 +19,7 @@ Namespace Financials.Debtors
 	''' </summary>
 	Public Class OverviewReminders
         Inherits BusinessSuiteBase
-        Implements Controls.IMenuProvider
+        Implements OblaTec.BW2Browser.Controls.IMenuProvider
 
 
         Protected ts As New TraceSource("Business.Financials.Dunning")
@@ -30,7 +30,7 @@ Namespace Financials.Debtors
         ''' Set in OnLayout. GetMenus and the SelectionChanged handler rely on it being assigned.
         ''' </summary>
         Private WithEvents m_TGAccounts As TreeGrid
-        Public Event MenuChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements Controls.IMenuProvider.MenuChanged
+        Public Event MenuChanged(ByVal sender As Object, ByVal e As System.EventArgs) Implements OblaTec.BW2Browser.Controls.IMenuProvider.MenuChanged
 
 
         Protected Overrides Sub OnCreate()
@@ -569,16 +569,16 @@ Namespace Financials.Debtors
             If sender.Name = "TreeGridSearchResult" Then
                 Select Case e.Name
                     Case "OnShowContextMenu"
-                        Dim cp As Controls.TreeGrid.OnShowContextMenu = e
+                        Dim cp As OblaTec.BW2Browser.Controls.TreeGrid.OnShowContextMenu = e
                         ' Links keep the grid's default menu.
                         If cp.IsLink Then Exit Select
-                        Dim tg As Controls.TreeGrid = sender
+                        Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = sender
                         Dim mb As New Tools.MenuBar
                         mb.Add(Me.Menus("Remind"))
                         tg.RowContextMenu = mb
                         e.Handled = True
                     Case "OnFilterMatching"
-                        Dim ofilt As Controls.TreeGrid.OnFilterMatching = e
+                        Dim ofilt As OblaTec.BW2Browser.Controls.TreeGrid.OnFilterMatching = e
                         ' Filters with a key are left to the grid. Keyless filters are handled
                         ' here and set to not matching.
                         If ofilt.Key <> "" Then Exit Select
@@ -586,7 +586,7 @@ Namespace Financials.Debtors
                         ofilt.IsMatching = False
                         Exit Select
                     Case "RefreshingData"
-                        Dim tg As Controls.TreeGrid = sender
+                        Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = sender
                         Dim filter As String
                         Dim RemindForDays As Integer
                         For Each ft In tg.FilterToolbar.SelectedFilters
@@ -607,7 +607,7 @@ Namespace Financials.Debtors
                         Next
 
 
-                        Dim t As Table = CType(e, Controls.TreeGrid.RefreshingData).Table
+                        Dim t As Table = CType(e, OblaTec.BW2Browser.Controls.TreeGrid.RefreshingData).Table
                         ' Restores the saved selection before filtering. DeleteRow moves the
                         ' selection to row 0 if the selected row goes.
                         SetCurrentRowByUserSetting(t)
@@ -743,9 +743,9 @@ Namespace Financials.Debtors
                         RaiseEvent MenuChanged(Me, System.EventArgs.Empty)
                         e.Handled = True
                     Case "SelectionChanged", "AfterRefreshingData"
-                        Dim tg As Controls.TreeGrid = sender
+                        Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = sender
                         Dim i As Integer = tg.InnerTable.CurrentRowIndex
-                        Dim tg2 As Controls.TreeGrid = Me.Host.Control("TGClearingPayment")
+                        Dim tg2 As OblaTec.BW2Browser.Controls.TreeGrid = Me.Host.Control("TGClearingPayment")
                         ' "0=1" empties the detail grid when no row is current.
                         If i < 0 Then
                             tg2.SQLAdditionalRestrictions("REST") = "0=1"
@@ -782,7 +782,7 @@ Namespace Financials.Debtors
         Private Sub SaveUserSettings()
 
             Try
-                Dim t As Table = CType(Me.Host.Control("TreeGridSearchResult"), Controls.TreeGrid).InnerTable
+                Dim t As Table = CType(Me.Host.Control("TreeGridSearchResult"), OblaTec.BW2Browser.Controls.TreeGrid).InnerTable
                 If t.RowCount > 0 Then
                     Dim i As Integer = -1
                     For n As Integer = 0 To t.RowCount - 1
@@ -844,31 +844,31 @@ Namespace Financials.Debtors
             ' Any change to an item of this group invalidates both grids, so they reload on next
             ' display.
             If boi.IsInGroup("20690b88-9988-4c24-a7f3-55c120674d8b") Then
-                Dim tg1 As Controls.TreeGrid = Me.Host.Control("TreeGridSearchResult")
+                Dim tg1 As OblaTec.BW2Browser.Controls.TreeGrid = Me.Host.Control("TreeGridSearchResult")
                 tg1.InvalidateData()
-                Dim tg2 As Controls.TreeGrid = Me.Host.Control("TGClearingPayment")
+                Dim tg2 As OblaTec.BW2Browser.Controls.TreeGrid = Me.Host.Control("TGClearingPayment")
                 tg2.InvalidateData()
             End If
         End Sub
         Protected Overrides Sub OnServerEventItemUpdated(ByVal ItemID As Long, ByVal boi As Infos.BusinessObjectInfo)
             If boi.IsInGroup("20690b88-9988-4c24-a7f3-55c120674d8b") Then
-                Dim tg1 As Controls.TreeGrid = Me.Host.Control("TreeGridSearchResult")
+                Dim tg1 As OblaTec.BW2Browser.Controls.TreeGrid = Me.Host.Control("TreeGridSearchResult")
                 tg1.InvalidateData()
-                Dim tg2 As Controls.TreeGrid = Me.Host.Control("TGClearingPayment")
+                Dim tg2 As OblaTec.BW2Browser.Controls.TreeGrid = Me.Host.Control("TGClearingPayment")
                 tg2.InvalidateData()
             End If
         End Sub
         Protected Overrides Sub OnServerEventItemDeleted(ByVal ItemID As Long, ByVal boi As Infos.BusinessObjectInfo)
             If boi.IsInGroup("20690b88-9988-4c24-a7f3-55c120674d8b") Then
-                Dim tg1 As Controls.TreeGrid = Me.Host.Control("TreeGridSearchResult")
+                Dim tg1 As OblaTec.BW2Browser.Controls.TreeGrid = Me.Host.Control("TreeGridSearchResult")
                 tg1.InvalidateData()
-                Dim tg2 As Controls.TreeGrid = Me.Host.Control("TGClearingPayment")
+                Dim tg2 As OblaTec.BW2Browser.Controls.TreeGrid = Me.Host.Control("TGClearingPayment")
                 tg2.InvalidateData()
             End If
         End Sub
 
 
-        Public Overrides Function GetMenuProvider() As Controls.IMenuProvider
+        Public Overrides Function GetMenuProvider() As OblaTec.BW2Browser.Controls.IMenuProvider
             Return Me
         End Function
 
@@ -876,7 +876,7 @@ Namespace Financials.Debtors
             RaiseEvent MenuChanged(Me, System.EventArgs.Empty)
         End Sub
 
-        Public Function GetMenus() As IEnumerable(Of Tools.MenuItem) Implements Controls.IMenuProvider.GetMenus
+        Public Function GetMenus() As IEnumerable(Of Tools.MenuItem) Implements OblaTec.BW2Browser.Controls.IMenuProvider.GetMenus
             ' Throws once the item is closed, so callers must not ask for menus afterwards.
             If IsClosed Then Throw New OblaTec.BW2Browser.BusinessObjects.BW2CancelledException("Item was closed", Nothing)
             Dim l As New List(Of Tools.MenuItem)
@@ -889,11 +889,11 @@ Namespace Financials.Debtors
 
         End Function
 
-        Public Shadows Function GetSupportedMenuKeys() As IEnumerable(Of String) Implements Controls.IMenuProvider.GetSupportedMenuKeys
+        Public Shadows Function GetSupportedMenuKeys() As IEnumerable(Of String) Implements OblaTec.BW2Browser.Controls.IMenuProvider.GetSupportedMenuKeys
             Return New String() {"Remind", "AccountsToDunReport"}
         End Function
 
-        Public Function GetOwnerBusinessObjectGuid() As String Implements Controls.IMenuProvider.GetOwnerBusinessObjectGuid
+        Public Function GetOwnerBusinessObjectGuid() As String Implements OblaTec.BW2Browser.Controls.IMenuProvider.GetOwnerBusinessObjectGuid
             Return MyBase.BusinessObject.GUID
 
         End Function

@@ -119,7 +119,7 @@ Namespace Financials.Documents
             MyBase.OnMenuItemClick(Key, button)
             Select Case Key
                 Case "CreateAccountingEntries"
-                    Dim ae As Controls.TreeGrid = Nothing
+                    Dim ae As OblaTec.BW2Browser.Controls.TreeGrid = Nothing
 
                     ' The posting-period permission is checked before any confirmation or
                     ' deletion. On failure, the date field gets focus so the user can pick a
@@ -133,7 +133,7 @@ Namespace Financials.Documents
                     ' If the grid lookup fails, it counts as having no entries, so entries are
                     ' created without asking.
                     Try
-                        ae = DirectCast(Host.Control("TGAccountingEntries"), Controls.TreeGrid)
+                        ae = DirectCast(Host.Control("TGAccountingEntries"), OblaTec.BW2Browser.Controls.TreeGrid)
                     Catch
                     End Try
                     ' The user is only asked when the grid already shows entries, because

@@ -16,7 +16,7 @@ Namespace Financials.Reports
     ''' </summary>
     Public Class OverviewAnalyses
 
-        Inherits BusinessSuite.Base.BusinessSuiteBase
+        Inherits BusinessSuite.BusinessSuiteBase
 
         Protected Overrides Sub OnControlEvent(ByVal Sender As OblaTec.BW2Browser.Forms.Control, ByVal e As OblaTec.BW2Browser.Forms.ControlEventArg)
             If e.Name = "DoubleClickRow" Then

@@ -50,7 +50,7 @@ Namespace Interfaces.BELLERO
             m_IdentifierHelper.DefaultSetCodeAsCaption = False
         End Sub
 
-        Protected ReadOnly Property Portal() As Portal
+        Protected ReadOnly Property Portal() As OblaTec.BW2Browser.Portal
             Get
                 Return m_BItem.Portal
             End Get
@@ -298,7 +298,7 @@ Namespace Interfaces.BELLERO
             Return ItemID
         End Function
 
-        Public Shared Function CreateProgressItem(ByVal Portal As Portal, ByVal ImportType As String) As ProgressItem
+        Public Shared Function CreateProgressItem(ByVal Portal As OblaTec.BW2Browser.Portal, ByVal ImportType As String) As ProgressItem
             Dim ProgressItem As ProgressItem = Portal.CreateProgressItem
             ProgressItem.Title = ProgressItem.GetCaptionByKey("Import '" & ImportType & "'")
             ProgressItem.AllowCancel = True
@@ -398,7 +398,7 @@ Namespace Interfaces.BELLERO
 
         Protected m_Import As ImportBase = Nothing
 
-        Public Sub New(ByVal Import As ImportBase, ByVal Portal As Portal, Optional ByVal DefaultIdentifierLanguageCode As String = "02")
+        Public Sub New(ByVal Import As ImportBase, ByVal Portal As OblaTec.BW2Browser.Portal, Optional ByVal DefaultIdentifierLanguageCode As String = "02")
             MyBase.New(Portal, DefaultIdentifierLanguageCode)
             m_Import = Import
             ' The helper copies AsThreadSafe here, while ImportBase's constructor is still

@@ -11,7 +11,7 @@ Namespace Interfaces.BELLERO
 	''' Configuration, and ResetConfiguration writes it back.
 	''' </summary>
 	Public Class ImportOverview
-		Inherits ImportBase
+		Inherits Interfaces.ImportBase
 
 		Friend m_pi As ProgressItem = Nothing
 		Friend m_ImportsIndex As Integer = 0

@@ -41,7 +41,7 @@ Namespace Sales.Documents
             mTreeGrid = CType(Host.Control(TGDocumentItemsControlName), OblaTec.BW2Browser.Controls.TreeGrid)
             mTreeGrid.EnableActions = False
             ' Stays disabled until a grid refresh has computed the packing status.
-            CType(Host.Control("btnCompleteDelivery"), Controls.Button).Enabled = False
+            CType(Host.Control("btnCompleteDelivery"), OblaTec.BW2Browser.Controls.Button).Enabled = False
         End Sub
 
         Protected Overrides Sub OnControlEvent(ByVal sender As Forms.Control, ByVal e As Forms.ControlEventArg)
@@ -187,7 +187,7 @@ Namespace Sales.Documents
         End Function
 
         Private Sub UpdateButtonState()
-            CType(Host.Control("btnCompleteDelivery"), Controls.Button).Enabled = (CalculatePackingStatus() = PackingStatus.Packed)
+            CType(Host.Control("btnCompleteDelivery"), OblaTec.BW2Browser.Controls.Button).Enabled = (CalculatePackingStatus() = PackingStatus.Packed)
         End Sub
 
         Private Sub CompleteDelivery()

@@ -3,7 +3,6 @@ using DevExpress.XtraGrid.Views.Base;
 using DevExpress.XtraGrid.Views.Layout;
 using Nortavex.Controls.Explorer.DesktopItemView;
 using Nortavex.Controls.ListOfItems.Card;
-using Nortavex.Extensions;
 
 namespace Nortavex.Controls.Explorer.NotificationCenter
 {

@@ -8,7 +8,6 @@ using System.Text;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Grid;
 using OblaTec.BW2Browser.Skin;
 using DevExpress.XtraGrid.Views.Grid.ViewInfo;
 using Nortavex.BW2Client.Extensions;

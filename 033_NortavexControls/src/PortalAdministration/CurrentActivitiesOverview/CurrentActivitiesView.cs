@@ -1,7 +1,5 @@
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Controls.Binding;
 using OblaTec.BW2Browser.Controls.Grid;
-using OblaTec.Language;
 using DevExpress.Data;
 using DevExpress.Utils;
 using DevExpress.XtraGrid.Columns;
@@ -12,12 +10,6 @@ using DevExpress.XtraMap;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.MenuActions;
-using Nortavex.Shared;
-using Nortavex.Shared.BW_Objects;
-using Nortavex.Shared.Controls;
-using Nortavex.Shared.Controls.Explorer;
-using Nortavex.Shared.Controls.MenuActions;
-using Nortavex.Shared.Enumerations;
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -28,7 +20,6 @@ using System.Windows.Forms;
 using DevExpress.XtraSpellChecker.Native;
 using Nortavex.Controls;
 using OblaTec.BW2Browser;
-using Nortavex.Controls.PortalAdministration.UsersSessions;
 
 namespace Nortavex.Controls.PortalAdministration.CurrentActivitiesOverview
 {

@@ -1,6 +1,5 @@
 using OblaTec.BW2Browser.Skin;
 using Nortavex.Controls.Explorer;
-using Nortavex.PortalAdministration;
 
 namespace Nortavex.Controls.PortalAdministration.StatisticsOverview
 {

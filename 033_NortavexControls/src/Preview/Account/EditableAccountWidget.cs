@@ -1,7 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Skin;
-using OblaTec.BW2Impulse.Administration;
-using OblaTec.BW2Impulse.BW2Adapter;
 using DevExpress.Utils;
 using DevExpress.XtraBars;
 using DevExpress.XtraEditors;

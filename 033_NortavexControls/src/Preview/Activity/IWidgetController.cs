@@ -3,7 +3,6 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using Nortavex.Controls.ListOfItems.Grid;
-using Nortavex.Shared;
 
 namespace Nortavex.Controls.Preview.Activity
 {

@@ -1,6 +1,5 @@
 using DevExpress.XtraGrid.Views.Grid;
 using System.Windows.Forms;
-using Nortavex.Shared;
 
 namespace Nortavex.Controls.Preview.CreditDebitNotification
 {

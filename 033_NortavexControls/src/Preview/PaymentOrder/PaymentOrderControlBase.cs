@@ -1,5 +1,4 @@
 using OblaTec.BW2Browser;
-using OblaTec.Security;
 using DevExpress.DashboardCommon;
 using DevExpress.XtraLayout;
 using System;

@@ -1,4 +1,3 @@
-using Nortavex.Utilities.InvoiceUtility;
 using DevExpress.Utils.MVVM;
 using System;
 using System.Collections.Generic;

@@ -30,7 +30,6 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 
-using Nortavex.Shared;
 using Nortavex.Controls.TextEditor;
 using Nortavex.Controls.TextEditor.Dialogs;
 

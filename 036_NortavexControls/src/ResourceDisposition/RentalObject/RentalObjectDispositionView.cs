@@ -15,9 +15,9 @@ namespace Nortavex.Controls.ResourceDisposition.RentalObject
         {
         }
 
-        protected override IDictionary<string, (string link, string format, bool needCaption)> GetAppointmentColumns()
+        protected override IDictionary<string, (string Caption, string Format, bool Visible)> GetAppointmentColumns()
         {
-            return new Dictionary<string, (string link, string format, bool needCaption)>()
+            return new Dictionary<string, (string Caption, string Format, bool Visible)>()
             {
                 { nameof(RentalObjectUsageInfo.AccountInfo), ("Account", null, false) },
                 { nameof(RentalObjectUsageInfo.ContactInfo), ("*AccountContact_ID", null, false) },

@@ -19,9 +19,9 @@ namespace Nortavex.Controls.ResourceDisposition.ServiceOrder
         /// column needs a caption. The key names a property, so renaming a property changes its
         /// key.
         /// </summary>
-        protected override IDictionary<string, (string link, string format, bool needCaption)> GetAppointmentColumns()
+        protected override IDictionary<string, (string Caption, string Format, bool Visible)> GetAppointmentColumns()
         {
-            return new Dictionary<string, (string link, string format, bool needCaption)>()
+            return new Dictionary<string, (string Caption, string Format, bool Visible)>()
             {
                 { nameof(ServiceOrderInfo.Code), ("Number", null, true)},
                 { nameof(ServiceOrderInfo.Name), ("Subject", null, true)},

@@ -62,7 +62,7 @@ Namespace Reports.ActiveReport.Designer
                 If m_Control IsNot Nothing Then
                     Select Case sender.Name
                         Case "LineColor"
-                            Me.m_Control.LineColor = CType(sender.Value, Drawing.Color)
+                            Me.m_Control.LineColor = CType(sender.Value, System.Drawing.Color)
                         Case "LineStyle"
                             Me.m_Control.LineStyle = CType(sender.Value, GrapeCity.ActiveReports.SectionReportModel.LineStyle)
                         Case "LineWeight"

@@ -1561,7 +1561,7 @@ Namespace Reports.ActiveReport.Designer
 
                     If BusinessItem.Attachments IsNot Nothing Then
                         For I As Integer = 0 To BusinessItem.Attachments.Count - 1
-                            Dim attachment As BusinessObjects.Attachment = BusinessItem.Attachments.Item(I)
+                            Dim attachment As OblaTec.BW2Browser.BusinessObjects.Attachment = BusinessItem.Attachments.Item(I)
 
                             'validate extension
                             Dim ext As String = attachment.Extension.ToLower(Globalization.CultureInfo.InvariantCulture).Trim()

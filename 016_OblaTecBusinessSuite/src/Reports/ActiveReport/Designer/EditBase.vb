@@ -834,15 +834,15 @@ Namespace Reports.ActiveReport.Designer
             Dim fontStyleValue As System.Drawing.FontStyle = CType(StyleNumber, System.Drawing.FontStyle)
 
             If TypeOf Control Is GrapeCity.ActiveReports.SectionReportModel.Label Then
-                CType(Control, GrapeCity.ActiveReports.SectionReportModel.Label).Font = New Drawing.Font(FontName, FontSize, fontStyleValue)
+                CType(Control, GrapeCity.ActiveReports.SectionReportModel.Label).Font = New System.Drawing.Font(FontName, FontSize, fontStyleValue)
             ElseIf TypeOf Control Is GrapeCity.ActiveReports.SectionReportModel.TextBox Then
-                CType(Control, GrapeCity.ActiveReports.SectionReportModel.TextBox).Font = New Drawing.Font(FontName, FontSize, fontStyleValue)
+                CType(Control, GrapeCity.ActiveReports.SectionReportModel.TextBox).Font = New System.Drawing.Font(FontName, FontSize, fontStyleValue)
             ElseIf TypeOf Control Is GrapeCity.ActiveReports.SectionReportModel.CheckBox Then
                 With CType(Control, GrapeCity.ActiveReports.SectionReportModel.CheckBox)
                     ' For a checkbox, a size of -1 keeps its current font size. Label and TextBox
                     ' receive the size as given.
                     If FontSize = -1 Then FontSize = .Font.Size
-                    .Font = New Drawing.Font(FontName, FontSize, fontStyleValue)
+                    .Font = New System.Drawing.Font(FontName, FontSize, fontStyleValue)
                 End With
             End If
         End Sub

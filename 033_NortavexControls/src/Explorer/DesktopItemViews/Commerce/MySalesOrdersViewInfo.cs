@@ -5,7 +5,6 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using Nortavex.Controls.CompanySite;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
-using Nortavex.Controls.Widgets.DateRange;
 using OblaTec.BW2Browser;
 
 namespace Nortavex.Controls.Explorer.DesktopItemViews.Commerce

@@ -11,7 +11,6 @@ using Nortavex.Controls.Explorer.DesktopItemViews.Helper;
 using OblaTec;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Skin;
-using Nortavex.Controls.Explorer.DesktopItemViews.CalendarEvents;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
 
 namespace Nortavex.Controls.Explorer.DesktopItemViews.MarketingAndSales

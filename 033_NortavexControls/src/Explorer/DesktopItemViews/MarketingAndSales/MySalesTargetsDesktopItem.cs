@@ -5,7 +5,6 @@ using System.Drawing;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using Nortavex.Controls.CompanySite;
-using OblaTec.BW2Browser.Modules;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
 
 namespace Nortavex.Controls.Explorer.DesktopItemViews.MarketingAndSales

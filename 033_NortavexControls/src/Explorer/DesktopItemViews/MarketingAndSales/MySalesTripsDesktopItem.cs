@@ -17,7 +17,6 @@ using System.Windows.Forms;
 using Nortavex.Controls.ListOfItems;
 using Nortavex.Controls.ListOfItems.Card;
 using OblaTec.BW2Browser.Skin;
-using OblaTec.BW2Browser.Modules;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
 using DevExpress.Utils;
 using System.Collections;

@@ -1,7 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Skin;
-using OblaTec.Common.Workspace;
-using OblaTec.Interfaces;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
 using Nortavex.Controls.ListOfItems;
 using Nortavex.Controls.ListOfItems.Grid;

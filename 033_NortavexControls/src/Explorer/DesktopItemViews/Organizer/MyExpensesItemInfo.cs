@@ -1,4 +1,3 @@
-using OblaTec.Common.Workspace;
 using System;
 
 namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer

@@ -1,8 +1,5 @@
 using OblaTec.BW2Browser;
-using OblaTec.Interfaces;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
-using Nortavex.Controls.Organizer.TimeRecordsCalendar;
-using Nortavex.Controls.Report;
 using System;
 using System.Collections.Generic;
 using System.Drawing;

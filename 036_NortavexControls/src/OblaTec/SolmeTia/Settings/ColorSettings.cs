@@ -1,6 +1,6 @@
 using System;
 
-namespace OblaTec.SolmeTia.Settings
+namespace OblaTec.BW2Browser.Settings
 {
     /// <summary>
     /// Process-wide colour palette for the calendar controls; Instance throws until Initialize has

@@ -1,6 +1,6 @@
 using System;
 
-namespace OblaTec.SolmeTia.Settings
+namespace OblaTec.BW2Browser.Settings
 {
     /// <summary>
     /// Fixed font and time settings for the scheduler; Initialize only creates the instance and has

@@ -1,7 +1,7 @@
 using System;
 using Nortavex;
 
-namespace OblaTec.SolmeTia.Settings
+namespace OblaTec.BW2Browser.Settings
 {
     /// <summary>
     /// Process-wide translated captions; Instance throws until Initialize has run once.

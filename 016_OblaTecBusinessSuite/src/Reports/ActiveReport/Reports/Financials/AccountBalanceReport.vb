@@ -89,7 +89,7 @@ Public Class AccountBalanceReportWithPreviousYear
         MyBase.New(R)
     End Sub
 
-    Protected Overrides Sub OnFormat(ByVal section As OblaTec.BusinessSuite.Reports.ActiveReport.ReportBase.ARSections.ARSection)
+    Protected Overrides Sub OnFormat(ByVal section As ReportBase.ARSections.ARSection)
         ' The base call runs first so the detail controls are cached before this section is
         ' handled.
         MyBase.OnFormat(section)

@@ -177,7 +177,7 @@ Namespace Reports.ActiveReport.Reports.Financials
             Next
         End Sub
 
-        Private Sub SetControlProperties(ByVal controls As List(Of ReportBase.ARControls.ARControl), ByVal font As Drawing.Font, ByVal height As Single)
+        Private Overloads Sub SetControlProperties(ByVal controls As List(Of ReportBase.ARControls.ARControl), ByVal font As Drawing.Font, ByVal height As Single)
             For Each ctrl As ReportBase.ARControls.ARControl In controls
                 ctrl.Font = font
                 ctrl.Height = height

@@ -4,7 +4,7 @@ Imports OblaTec.BW2Browser.ArchiveDocument
 Namespace Reports.ActiveReport.Reports.Financials
 
     Public Class DataGeneralLedgerReport
-        Inherits ReportUtilities.DataBinder
+        Inherits DataBinder
 
         ''' <summary>
         ''' A missing company or sorting is written as 0, so those placeholders are always replaced.

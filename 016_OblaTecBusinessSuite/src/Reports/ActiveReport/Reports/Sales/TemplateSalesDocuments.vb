@@ -14,7 +14,7 @@ Public Class TemplateSalesDocuments
   ''' <summary>
   ''' Used in sms reports.
   ''' </summary>
-  Public Shared Overloads Sub ApplyWaterMark(RE As ReportEngine, Section As ARSections.ARSection, TableMaster As Table)
+  Public Shared Overloads Sub ApplyWaterMark(RE As ReportEngine, Section As ARSections.ARSection, TableMaster As OblaTec.BW2Browser.Tools.Table)
     Dim watermark1 = Section.Controls("CYRIVO_StatusDraft")
 
     If Not watermark1 Is Nothing AndAlso Not TableMaster Is Nothing AndAlso TableMaster.RowCount > 0 AndAlso TableMaster.Columns.Exists("SalesDocument_Edit_Status_Dimension_ID") Then

@@ -1,4 +1,4 @@
-namespace OblaTec.SolmeTia.Controls.Design
+namespace OblaTec.BW2Browser.Controls.Design
 {
     /// <summary>
     /// Design-time item that exposes a boolean, editable ShowDateNavigator property in the Group

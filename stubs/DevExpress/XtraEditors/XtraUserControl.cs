@@ -1,0 +1,10 @@
+// Stand-in for DevExpress.XtraEditors.XtraUserControl (no registry serves DevExpress): a WinForms
+// UserControl.
+using System.Windows.Forms;
+
+namespace DevExpress.XtraEditors
+{
+    public class XtraUserControl : UserControl
+    {
+    }
+}
