@@ -1,4 +1,3 @@
-using Nortavex.PrimeUpdate.Utils;
 using System;
 using System.Threading.Tasks;
 using Nortavex.Diagnostics.Extensions;

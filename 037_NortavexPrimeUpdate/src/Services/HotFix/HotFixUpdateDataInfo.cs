@@ -1,6 +1,5 @@
 using Newtonsoft.Json;
 using System;
-using Nortavex.WS.Contracts.PrimeUpdateInfo;
 
 namespace Nortavex.PrimeUpdate.Services.HotFix
 {

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using Nortavex.PrimeUpdate.Utils;
 using Nortavex.Utils;
 using System.IO;
 
