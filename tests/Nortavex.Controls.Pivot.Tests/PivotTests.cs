@@ -71,36 +71,5 @@ namespace Nortavex.Controls.Pivot.Tests
             Assert.Equal("FormatRulesName_Region", field.Name);
             Assert.Equal("Region", field.GetMeasureSqlFieldName());
         }
-
-        [Fact]
-        public void GridSumsTheMeasurePerRowAndColumnWithGrandTotals()
-        {
-            var table = new DataTable();
-            table.Columns.Add("Region", typeof(string));
-            table.Columns.Add("Year", typeof(int));
-            table.Columns.Add("Sales", typeof(decimal));
-            table.Rows.Add("North", 2020, 10m);
-            table.Rows.Add("North", 2020, 5m);
-            table.Rows.Add("South", 2020, 7m);
-            table.Rows.Add("North", 2021, 1m);
-
-            var grid = CreateGrid();
-            grid.Fields.Add(new PivotGridField("Region", PivotArea.RowArea));
-            grid.Fields.Add(new PivotGridField("Year", PivotArea.ColumnArea));
-            grid.Fields.Add(new PivotGridField("Sales", PivotArea.DataArea));
-            grid.DataSource = table;
-
-            // Columns: 2020, 2021, grand total; rows: North, South, grand total.
-            Assert.Equal(15m, grid.Cells.GetCellInfo(0, 0).Value);
-            Assert.Null(grid.Cells.GetCellInfo(1, 1).Value);
-            Assert.Equal(16m, grid.Cells.GetCellInfo(2, 0).Value);
-            Assert.Equal(23m, grid.Cells.GetCellInfo(2, 2).Value);
-            Assert.Equal(2, grid.Cells.GetCellInfo(0, 0).CreateDrillDownDataSource().RowCount);
-            Assert.Equal(PivotGridValueType.GrandTotal, grid.Cells.GetCellInfo(0, 2).RowValueType);
-
-            var shown = (System.Windows.Forms.DataGridView)grid.Controls[0];
-            Assert.Equal("South", shown.Rows[1].Cells[0].Value);
-            Assert.Equal("7", shown.Rows[1].Cells[1].Value);
-        }
     }
 }

@@ -20,35 +20,45 @@ namespace Nortavex.Business.eBilling.Generators
             this.portal = portal;
         }
 
+        /// <summary>
+        /// Runs one select with its value passed as the parameter @1.
+        /// </summary>
+        private OblaTec.BW2Browser.Tools.Table Select(string sql, object value)
+        {
+            using (var dbs = portal.CreateDBScript())
+            {
+                dbs.AddSelect("result", sql, value);
+                return dbs.Execute().GetTable("result");
+            }
+        }
+
         public EBillingData Load(long documentId)
         {
-            string id = BW2GlobalModule.CDBStr(documentId);
-
-            OblaTec.BW2Browser.Tools.Table document = portal.GetTable(
+            OblaTec.BW2Browser.Tools.Table document = Select(
                 "SELECT [SalesDocument_BOID], [SalesDocument_Number], [SalesDocument_Date], [SalesDocument_DateDue], " +
                 "[SalesDocument_AmountTotal], [SalesDocument_AmountTax], [SalesDocument_Company_ID], [Currency_Code], " +
                 "[Account_FirstName], [Account_LastName], [Account_Street], [Account_AddressLine2], [Account_PostalCode], " +
                 "[Account_City], [Account_Country_Dimension_ID] " +
                 "FROM [terpSalesDocuments] INNER JOIN [terpAccounts] ON [Account_ID] = [SalesDocument_Account_ID] " +
                 "LEFT OUTER JOIN [terpCurrencies] ON [Currency_ID] = [SalesDocument_Currency_ID] " +
-                "WHERE [SalesDocument_ID] = " + id);
+                "WHERE [SalesDocument_ID] = @1", documentId);
             if (document.RowCount == 0)
             {
                 throw new BW2Exception("There is no sales document with such ID");
             }
 
-            OblaTec.BW2Browser.Tools.Table company = portal.GetTable(
+            OblaTec.BW2Browser.Tools.Table company = Select(
                 "SELECT [Account_FirstName], [Account_LastName], [Account_Street], [Account_AddressLine2], [Account_PostalCode], " +
                 "[Account_City], [Account_Country_Dimension_ID], [Company_VATNumber], [BankAccount_IBAN], [BankAccount_BankIdentifierCode] " +
                 "FROM [terpCompanies] INNER JOIN [terpAccounts] ON [Account_ID] = [Company_Account_ID] " +
                 "LEFT OUTER JOIN [terpBankAccounts] ON [BankAccount_ID] = [Company_Sales_BankAccount_ID] " +
-                "WHERE [Company_ID] = " + BW2GlobalModule.CDBStr(document.GetValue("SalesDocument_Company_ID")));
+                "WHERE [Company_ID] = @1", document.GetValue("SalesDocument_Company_ID"));
             if (company.RowCount == 0)
             {
                 throw new BW2Exception("The company of the sales document is missing");
             }
 
-            OblaTec.BW2Browser.Tools.Table lines = portal.GetTable(
+            OblaTec.BW2Browser.Tools.Table lines = Select(
                 "SELECT [SalesDocumentItem_Name], [SalesDocumentItem_Quantity], [SalesDocumentItem_UnitFactor], [SalesDocumentItem_Prize], " +
                 "[SalesDocumentItem_Discount], [SalesDocumentItem_Amount], [SalesDocumentItem_AmountTax], [Taxcode_Percent], " +
                 "[Product_Code], [ProductVariant_Code], [Unit_UNECE_UOM_Code] " +
@@ -56,8 +66,8 @@ namespace Nortavex.Business.eBilling.Generators
                 "LEFT OUTER JOIN [terpProducts] ON [Product_ID] = [SalesDocumentItem_Product_ID] " +
                 "LEFT OUTER JOIN [terpProductsVariants] ON [ProductVariant_ID] = [SalesDocumentItem_ProductVariant_ID] " +
                 "LEFT OUTER JOIN [terpUnits] ON [Unit_ID] = [SalesDocumentItem_Unit_ID] " +
-                "WHERE [SalesDocumentItem_SalesDocument_ID] = " + id + " AND [SalesDocumentItem_IncludeInSum] = 1 " +
-                "ORDER BY [SalesDocumentItem_NodeOrder]");
+                "WHERE [SalesDocumentItem_SalesDocument_ID] = @1 AND [SalesDocumentItem_IncludeInSum] = 1 " +
+                "ORDER BY [SalesDocumentItem_NodeOrder]", documentId);
 
             var data = new EBillingData
             {
