@@ -18,7 +18,6 @@ namespace OfficeStandIn.Excel
 
         public bool Visible { get; set; }
         public bool ScreenUpdating { get; set; } = true;
-        public bool DisplayAlerts { get; set; } = true;
         public bool Interactive { get; set; } = true;
         public string Caption { get; set; } = "Microsoft Excel";
         public Workbooks Workbooks { get; }

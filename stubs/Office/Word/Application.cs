@@ -18,7 +18,6 @@ namespace OfficeStandIn.Word
         public bool Visible { get; set; }
         public object WindowState { get; set; }
         public bool ScreenUpdating { get; set; } = true;
-        public object DisplayAlerts { get; set; }
         public Documents Documents { get; }
         public Document ActiveDocument => Documents.Count > 0 ? Documents[Documents.Count] : null;
 

@@ -19,8 +19,6 @@ namespace System.Activities
 
 		public Guid WorkflowInstanceId => Executor.InstanceId;
 
-		public string ActivityInstanceId => Instance.Id;
-
 		/// <summary>The variables and arguments in scope, as properties.</summary>
 		public WorkflowDataContext DataContext => new WorkflowDataContext(this);
 
@@ -167,8 +165,6 @@ namespace System.Activities
 		public ActivityInstance ScheduleActivity<TResult>(Activity<TResult> activity, CompletionCallback<TResult> onCompleted) => Executor.ScheduleActivity(Instance, activity, onCompleted);
 
 		public IList<ActivityInstance> GetChildren() => Instance.Children.ToList();
-
-		public void CancelChild(ActivityInstance child) => Executor.Cancel(child);
 
 		public void CancelChildren()
 		{

@@ -72,8 +72,6 @@ namespace System.Activities
 
 		public void AddImplementationVariable(Variable variable) => data.ImplementationVariables.Add(variable);
 
-		public void AddImplementationChild(Activity child) => data.ImplementationChildren.Add(child);
-
 		public void AddChild(Activity child) => data.Children.Add(child);
 
 		public void AddVariable(Variable variable) => data.Variables.Add(variable);

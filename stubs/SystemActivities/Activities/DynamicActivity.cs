@@ -66,15 +66,5 @@ namespace System.Activities
 		public Activity Implementation { get; set; }
 
 		public Collection<DynamicActivityProperty> Properties { get; } = new Collection<DynamicActivityProperty>();
-
-		internal DynamicActivity ToDynamicActivity()
-		{
-			var activity = new DynamicActivity { Name = Name, DisplayName = Name?.Split('.').Last() ?? "DynamicActivity" };
-			foreach (var property in Properties)
-				activity.Properties.Add(property);
-			var body = Implementation;
-			activity.Implementation = () => body;
-			return activity;
-		}
 	}
 }

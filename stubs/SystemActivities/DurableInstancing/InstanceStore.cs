@@ -110,21 +110,9 @@ namespace System.Runtime.DurableInstancing
 
 		public InstanceView InstanceView { get; }
 
-		public long InstanceVersion { get; private set; }
-
 		public void BindInstanceOwner(Guid instanceOwnerId, Guid lockToken)
 		{
 			InstanceView.InstanceOwner = new InstanceOwner(instanceOwnerId);
-		}
-
-		public void BindInstance(Guid instanceId)
-		{
-			InstanceView.InstanceId = instanceId;
-		}
-
-		public void BindAcquiredLock(long instanceVersion)
-		{
-			InstanceVersion = instanceVersion;
 		}
 
 		public void LoadedInstance(InstanceState state, IDictionary<XName, InstanceValue> instanceData, IDictionary<XName, InstanceValue> instanceMetadata, IDictionary<Guid, IDictionary<XName, InstanceValue>> associatedInstanceKeyMetadata, IDictionary<Guid, IDictionary<XName, InstanceValue>> completedInstanceKeyMetadata)

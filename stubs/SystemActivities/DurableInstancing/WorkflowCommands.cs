@@ -33,8 +33,6 @@ namespace System.Activities.DurableInstancing
 			: base(CommandNames.Namespace.GetName("LoadWorkflow"))
 		{
 		}
-
-		public bool AcceptUninitializedInstance { get; set; }
 	}
 
 	public sealed class CreateWorkflowOwnerCommand : InstancePersistenceCommand

@@ -79,12 +79,9 @@ namespace System.Activities.Tracking
 		protected TrackingRecord(Guid instanceId)
 		{
 			InstanceId = instanceId;
-			EventTime = DateTime.UtcNow;
 		}
 
 		public Guid InstanceId { get; }
-
-		public DateTime EventTime { get; }
 	}
 
 	public static class ActivityStates
