@@ -268,9 +268,9 @@ Public NotInheritable Class ClientLicenseChecker
             Return True
         End If
 
-        ' Saving needs an Active or GracePeriod licence and a database quota state other than
-        ' Expired. API users bypass every check.
-        Return (licInfo.State = LicenseState.Valid OrElse licInfo.State = LicenseState.InGracePeriod) AndAlso (DatabaseQuotaState = DatabaseQuotaLicenseState.InGracePeriod _
+        ' Saving needs a Valid or InGracePeriod licence and a database quota state other than
+        ' Invalid. API users bypass every check.
+        Return (licInfo.State = LicenseState.Valid OrElse licInfo.State = LicenseState.InGracePeriod) AndAlso (DatabaseQuotaState = DatabaseQuotaLicenseState.Disabled _
                                                                                                              OrElse DatabaseQuotaState = DatabaseQuotaLicenseState.InGracePeriod OrElse DatabaseQuotaState = DatabaseQuotaLicenseState.Valid)
     End Function
 
@@ -292,7 +292,7 @@ Public NotInheritable Class ClientLicenseChecker
                 Dim lease As CallLease
                 If Not callLeases.ContainsKey(moduleId) Then
                     Dim leaseStatus = SendLeaseServerRequest(moduleId)
-                    If leaseStatus = LicenseLeaseStatus.Granted OrElse leaseStatus = LicenseLeaseStatus.Denied Then
+                    If leaseStatus = LicenseLeaseStatus.Granted OrElse leaseStatus = LicenseLeaseStatus.AlreadyLeased Then
                         lease = New CallLease(moduleId)
                         ' An autorelease lease starts unreferenced with its release time stamped
                         ' now, so the timer drops it after the release delay unless a normal lease
@@ -392,10 +392,10 @@ Public NotInheritable Class ClientLicenseChecker
             Dim releaseStatuses = SendReleaseServerRequest(moduleIds.ToArray())
             Dim err As String = String.Empty
             For i As Integer = 0 To moduleIds.Count - 1
-                ' Statuses line up with moduleIds by index. NotFound also drops the local lease
-                ' because the server holds nothing to release. Other statuses keep the lease so
+                ' Statuses line up with moduleIds by index. AlreadyReleased also drops the local
+                ' lease because the server holds nothing to release. Other statuses keep the lease so
                 ' the next tick retries it.
-                If releaseStatuses(i) = LicenseLeaseStatus.Released OrElse releaseStatuses(i) = LicenseLeaseStatus.Unknown Then
+                If releaseStatuses(i) = LicenseLeaseStatus.Released OrElse releaseStatuses(i) = LicenseLeaseStatus.AlreadyReleased Then
                     callLeases.Remove(moduleIds(i))
                 Else
                     err &= [Enum].GetName(GetType(LicenseLeaseStatus), releaseStatuses(i)) & " " & moduleIds(i) & ";"
@@ -546,8 +546,8 @@ Public NotInheritable Class ClientLicenseChecker
     Public Sub UpdateDatabaseQuotaState()
         ' A quota of zero or less means no size limit. The database size is converted from
         ' kilobytes to megabytes and compared against quota and grace quota. With quota 1000 and
-        ' grace 200: a size of 999 is Normal, 1000 to 1199 is WithinGracePeriod, and 1200 or more
-        ' is Expired.
+        ' grace 200: a size of 999 is Valid, 1000 to 1199 is InGracePeriod, and 1200 or more
+        ' is Invalid.
         If licInfo.DatabaseQuota > 0 Then
             m_dbSize = 0
             Try
@@ -568,7 +568,7 @@ Public NotInheritable Class ClientLicenseChecker
                 m_dbQuotaState = DatabaseQuotaLicenseState.Invalid
             End If
         Else
-            m_dbQuotaState = DatabaseQuotaLicenseState.InGracePeriod
+            m_dbQuotaState = DatabaseQuotaLicenseState.Disabled
         End If
     End Sub
 
@@ -587,7 +587,7 @@ Public NotInheritable Class ClientLicenseChecker
     End Property
 
     Public Function IsLoginToPortalAvailable() As Boolean
-        ' Login is refused only once the licence is Expired and the lock date has passed. Active
+        ' Login is refused only once the licence is InvalidPeriod and the lock date has passed. Valid
         ' and grace-period licences always allow it.
         If licInfo.State = LicenseState.InvalidPeriod AndAlso TimeForLicenseRenewalIsExpired() Then
             Return False
@@ -644,8 +644,8 @@ Public NotInheritable Class ClientLicenseChecker
         Dim msg As String = Nothing
         Select Case DatabaseQuotaState
             Case DatabaseQuotaLicenseState.Valid
-                ' Normal state warns above 95% usage: with quota 1000, a size of 960 warns.
-                ' GrantingExtraSpace returns Nothing.
+                ' Valid state warns above 95% usage: with quota 1000, a size of 960 warns.
+                ' Disabled (no quota in the licence) returns Nothing.
                 If licInfo.DatabaseQuota > 0 AndAlso m_dbSize / licInfo.DatabaseQuota > 0.95 Then
                     msg = bi.GetCaptionByKey("LicenseDbQuotaWillExpireInMbs")
                     msg = String.Format(msg, licInfo.DatabaseQuota, m_dbSize)
@@ -656,7 +656,7 @@ Public NotInheritable Class ClientLicenseChecker
             Case DatabaseQuotaLicenseState.Invalid
                 msg = bi.GetCaptionByKey("LicenseDbQuotaExpired")
                 msg = String.Format(msg, licInfo.DatabaseQuota, m_dbSize)
-            Case DatabaseQuotaLicenseState.InGracePeriod
+            Case DatabaseQuotaLicenseState.Disabled
             Case Else
                 msg = bi.GetCaptionByKey("InvalidLicense")
         End Select

@@ -729,7 +729,7 @@ Public Class IOHandler
                         sSQL &= "FROM tbw2Items, "
                         sSQL &= "tbw2Users WHERE tbw2Items.Item_ID = tbw2Users.User_ID AND User_Active=1 "
                         sSQL &= "AND User_WindowsUserGuid = '" & Replace(args(1), "'", "''") & "' AND User_AllowWindowsIntegratedSecurity=1"
-                        If Not LDAP.CheckUserGuid(args(1)) Then
+                        If LDAP.CheckUserGuid(args(1)) Then
                             sSQL = ""
                         Else
                             domainValidation = "User successfully validated against domain."

@@ -20,7 +20,8 @@ Friend Module LDAP
     End Function
 
     ''' <summary>
-    ''' True when an enabled user account has this objectGUID.
+    ''' True when no enabled user account has this objectGUID: the caller then refuses the
+    ''' Windows login.
     ''' </summary>
     Friend Function CheckUserGuid(ByVal userGuid As String) As Boolean
         Dim filterGuid As New StringBuilder()
@@ -30,7 +31,7 @@ Friend Module LDAP
         ' bit 2 of userAccountControl marks a disabled account
         Using root As New DirectoryEntry(My.MySettings.Default.LdapPath)
             Using searcher As New DirectorySearcher(root, "(&(objectCategory=person)(objectGUID=" & filterGuid.ToString() & ")(!(userAccountControl:1.2.840.113556.1.4.803:=2)))", New String() {"objectGUID"})
-                Return searcher.FindOne() IsNot Nothing
+                Return searcher.FindOne() Is Nothing
             End Using
         End Using
     End Function

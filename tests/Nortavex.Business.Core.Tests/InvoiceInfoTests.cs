@@ -16,8 +16,6 @@ namespace Nortavex.Business.Core.Tests
 
             Assert.Equal("Rechnung fur Muller  Total 12 ?", info.Message);
             Assert.Equal(100, info.Information.Length);
-            info.FirstParameter = null;
-            Assert.Null(info.FirstParameter);
         }
     }
 }

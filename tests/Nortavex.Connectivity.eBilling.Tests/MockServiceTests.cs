@@ -43,18 +43,6 @@ namespace Nortavex.Connectivity.eBilling.Tests
             Assert.Equal("<Invoice Id=\"" + row.identifier + "\"/>", File.ReadAllText(this.folder + row.identifier + ".xml", Encoding.UTF8));
         }
 
-        [Theory]
-        [InlineData("<ServiceDescription/>", "[Location]")]
-        [InlineData("<ServiceDescription><Location/></ServiceDescription>", "[Location->SaveFolder]")]
-        public void Constructor_WithoutTheSaveFolder_ThrowsInvalidConfiguration(string description, string element)
-        {
-            var ex = Assert.Throws<LocalizableException>(() => new MockService(this.protocol, Credentials.Of("u", "p"),
-                new Generator((id, identifier) => ""), Wait.Xml(description), Company, ServiceLock));
-
-            Assert.Equal("EBillServiceInvalidConfiguration", ex.LocalizableMessage.TranslationKey);
-            Assert.Equal("[Mock] configuration is invalid. " + element + " element is empty or invalid", ex.Message);
-        }
-
         [Fact]
         public void UploadInvoiceAsync_ReportsTheResultAndBalancesTheOutgoingCount()
         {

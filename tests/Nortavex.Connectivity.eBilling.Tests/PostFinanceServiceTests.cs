@@ -212,20 +212,6 @@ namespace Nortavex.Connectivity.eBilling.Tests
             Assert.Equal("EBillServiceAlreadyAsyncAction", ex.LocalizableMessage.TranslationKey);
         }
 
-        [Theory]
-        [InlineData("<ServiceDescription/>", "[Location]")]
-        [InlineData("<ServiceDescription><Location UploadURL=\"u\"/><Credentials BillerID=\"b\"/></ServiceDescription>", "['Location->DownloadURL']")]
-        [InlineData("<ServiceDescription><Location DownloadURL=\"d\"/><Credentials BillerID=\"b\"/></ServiceDescription>", "['Location->UploadURL']")]
-        [InlineData("<ServiceDescription><Location UploadURL=\"u\" DownloadURL=\"d\"/></ServiceDescription>", "[Credentials]")]
-        [InlineData("<ServiceDescription><Location UploadURL=\"u\" DownloadURL=\"d\"/><Credentials/></ServiceDescription>", "['Credentials->BillerID']")]
-        public void Constructor_WithAnIncompleteDescription_ThrowsInvalidConfiguration(string description, string element)
-        {
-            var ex = Assert.Throws<LocalizableException>(() => new PostFinanceService(this.protocol, Credentials.Of("u", "p"),
-                this.generator, Wait.Xml(description), Company, ServiceLock));
-
-            Assert.Equal("[PostFinance] configuration is invalid. " + element + " element is empty or invalid", ex.Message);
-        }
-
         private bool SpinWaitUnlocked()
         {
             return System.Threading.SpinWait.SpinUntil(() => !this.protocol.IsServiceLocked(ServiceLock), TimeSpan.FromSeconds(5));

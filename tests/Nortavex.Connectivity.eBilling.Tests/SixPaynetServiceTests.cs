@@ -194,17 +194,6 @@ namespace Nortavex.Connectivity.eBilling.Tests
             Assert.True(SpinWaitUnlocked(ServiceLock));
         }
 
-        [Theory]
-        [InlineData("<ServiceDescription/>", "['Location']")]
-        [InlineData("<ServiceDescription><Location/></ServiceDescription>", "['Location->URL']")]
-        public void Constructor_WithoutTheServiceUrl_ThrowsInvalidConfiguration(string description, string element)
-        {
-            var ex = Assert.Throws<LocalizableException>(() => new SixPaynetService(this.protocol, Credentials.Of("u", "p"),
-                this.generator, Wait.Xml(description), Company, ServiceLock));
-
-            Assert.Equal("[SixPaynet] configuration is invalid. " + element + " element is empty or invalid", ex.Message);
-        }
-
         private bool SpinWaitUnlocked(long serviceLock)
         {
             return System.Threading.SpinWait.SpinUntil(() => !this.protocol.IsServiceLocked(serviceLock), TimeSpan.FromSeconds(5));

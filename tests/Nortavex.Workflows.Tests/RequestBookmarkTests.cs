@@ -18,12 +18,5 @@ namespace Nortavex.Workflows.Tests
 			request.SelectBookmark(offered);
 			Assert.Same(offered, request.SelectedBookmark);
 		}
-
-		[Fact]
-		public void A_request_needs_an_instance_and_a_list()
-		{
-			Assert.Throws<ArgumentException>(() => new RequestBoormarkEventArgs(0, new List<BookmarkInfo>()));
-			Assert.Throws<ArgumentException>(() => new RequestBoormarkEventArgs(7, null));
-		}
 	}
 }

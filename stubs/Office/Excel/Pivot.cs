@@ -1,3 +1,5 @@
+// Stand-in for Microsoft Excel automation (Office is not available here): in-memory objects with
+// only the members the parts call late bound.
 using System.Collections.Generic;
 using System.Runtime.InteropServices;
 
