@@ -181,7 +181,7 @@ Namespace Transactions
 
             Using dbcmd As IDbCommand = CreateDBCommand()
                 dbcmd.CommandType = CommandType.Text
-                dbcmd.CommandText = Statement
+                dbcmd.CommandText = TransformSelect(Statement)
                 ' Holds the row count of the latest non-query; AffectedRowCount returns it.
                 m_rowcount = dbcmd.ExecuteNonQuery()
             End Using
@@ -286,7 +286,7 @@ Namespace Transactions
                     l.Clear()
                 End If
 
-                dbcmd.CommandText = Statement
+                dbcmd.CommandText = TransformSelect(Statement)
 
                 If params IsNot Nothing Then
                     For i As Integer = 0 To params.GetUpperBound(0)
@@ -385,8 +385,6 @@ Namespace Transactions
                     l.Clear()
                 End If
 
-                ' Both reader paths go through TransformSelect, which currently returns the text
-                ' unchanged.
                 dbcmd.CommandText = TransformSelect(Statement)
 
                 If params IsNot Nothing Then
@@ -477,7 +475,10 @@ Namespace Transactions
         End Function
 
         ' ------------------------------------------------------------------------------------------
+        ' Every text statement passes here: on MariaDB ("MySQL") the server's SQL Server dialect is
+        ' rewritten into MariaDB's (SqlServerDialect).
         Private Function TransformSelect(ByVal Statement As String) As String
+            If m_sgi.Application.DatabaseType = "MySQL" Then Return SqlServerDialect.ToMariaDB(Statement)
             Return Statement
         End Function
 
