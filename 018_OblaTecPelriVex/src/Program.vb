@@ -55,12 +55,17 @@ Public Module Program
 
     ''' <summary>
     ''' Answers one request: a POST to io.bw2 goes to a new IOHandler, whose answer is sent back
-    ''' as it is; anything else is not found.
+    ''' as it is; a GET hands out a file of the server's folder (ServeFile); anything else is not
+    ''' found.
     ''' </summary>
     Friend Sub Serve(ByVal app As Application, ByVal context As HttpListenerContext)
         Dim response As HttpListenerResponse = context.Response
         Try
             Dim request As HttpListenerRequest = context.Request
+            If request.HttpMethod = "GET" Then
+                ServeFile(request.Url.AbsolutePath, response)
+                Return
+            End If
             If request.HttpMethod <> "POST" OrElse Not request.Url.AbsolutePath.EndsWith("/io.bw2", StringComparison.OrdinalIgnoreCase) Then
                 response.StatusCode = 404
                 Return
@@ -94,5 +99,23 @@ Public Module Program
             Catch
             End Try
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' The web server's part: the server's folder (the program folder, where the portal installs
+    ''' its files, see Portal.UploadBrowserFiles) is handed out as it is, e.g. download/Portals.xml
+    ''' for the AdminConsole. A path that names no file under that folder is not found.
+    ''' </summary>
+    Friend Sub ServeFile(ByVal urlPath As String, ByVal response As HttpListenerResponse)
+        Dim root As String = Path.GetFullPath(BW2Global.Application.StartupPath).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+        Dim file As String = Path.GetFullPath(Path.Combine(root, Uri.UnescapeDataString(urlPath).TrimStart("/"c)))
+        If Not file.StartsWith(root, StringComparison.Ordinal) OrElse Not IO.File.Exists(file) Then
+            response.StatusCode = 404
+            Return
+        End If
+        Dim data() As Byte = IO.File.ReadAllBytes(file)
+        response.ContentType = System.Web.MimeMapping.GetMimeMapping(file)
+        response.ContentLength64 = data.Length
+        response.OutputStream.Write(data, 0, data.Length)
     End Sub
 End Module
