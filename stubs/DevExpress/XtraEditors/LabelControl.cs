@@ -58,6 +58,17 @@ namespace DevExpress.XtraEditors
             }
         }
 
+        /// <summary>Paints the shown text (Label would paint Text, the markup with its tags).</summary>
+        protected override void OnPaint(PaintEventArgs e)
+        {
+            // ContentAlignment: Top* = 0x001..0x004, Middle* = 0x010..0x040, Bottom* = 0x100..0x400.
+            var a = (int)TextAlign;
+            var flags = TextFormatFlags.WordBreak
+                | ((a & 0x222) != 0 ? TextFormatFlags.HorizontalCenter : (a & 0x444) != 0 ? TextFormatFlags.Right : TextFormatFlags.Left)
+                | ((a & 0x070) != 0 ? TextFormatFlags.VerticalCenter : (a & 0x700) != 0 ? TextFormatFlags.Bottom : TextFormatFlags.Top);
+            TextRenderer.DrawText(e.Graphics, base.Text, Font, ClientRectangle, Enabled ? ForeColor : SystemColors.GrayText, flags);
+        }
+
         protected override void OnClick(System.EventArgs e)
         {
             base.OnClick(e);

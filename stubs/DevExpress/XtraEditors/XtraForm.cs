@@ -5,5 +5,10 @@ namespace DevExpress.XtraEditors
 {
     public class XtraForm : Form
     {
+        /// <summary>
+        /// Mono's ContainerControl.Validate does nothing: here the form's editors are validated, so
+        /// their bindings write what the editors show to the data source.
+        /// </summary>
+        public new bool Validate() => ValidateChildren();
     }
 }
