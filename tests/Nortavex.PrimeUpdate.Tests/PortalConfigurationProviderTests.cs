@@ -1,6 +1,9 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
 using System.Threading.Tasks;
 using Autofac;
 using Xunit;
@@ -39,6 +42,80 @@ namespace Nortavex.PrimeUpdate.Tests
                 Assert.Equal("Demo portal", portal.DisplayName);
                 Assert.Equal("5.2.0.0", portal.Version);
                 Assert.Equal(PortalsXml, File.ReadAllText(folder.Combine("Portals.xml")));
+            }
+        }
+
+        /// <summary>
+        /// The portal server of 018 (out/OblaTec.PelriVex.exe, on the database that
+        /// 018_OblaTecPelriVex/run-server.sh starts) hands out the download/Portals.xml of its folder.
+        /// </summary>
+        [Fact]
+        public async Task ThePortalServerHandsOutThePortalOfItsFolder()
+        {
+            var root = new DirectoryInfo(Path.GetDirectoryName(typeof(PortalConfigurationProviderTests).Assembly.Location));
+            while (!Directory.Exists(Path.Combine(root.FullName, "018_OblaTecPelriVex")))
+            {
+                root = root.Parent;
+            }
+
+            var connect = Environment.GetEnvironmentVariable("PELRIVEX_CONNECT");
+            if (string.IsNullOrEmpty(connect))
+            {
+                connect = "Driver={MariaDB Unicode};Socket=" + Path.Combine(root.FullName, "018_OblaTecPelriVex", ".data", "mysqld.sock") + ";Database=pelrivex;User=root";
+            }
+
+            var probe = new TcpListener(IPAddress.Loopback, 0);
+            probe.Start();
+            var port = ((IPEndPoint)probe.LocalEndpoint).Port;
+            probe.Stop();
+            const string portalGuid = "5e0b7c1a-3d64-4f0e-9a51-2c8f4d7e6b13";
+            var start = new ProcessStartInfo("mono", $"\"{Path.Combine(root.FullName, "out", "OblaTec.PelriVex.exe")}\" --port={port} --portal={portalGuid} \"--connect={connect}\"")
+            {
+                UseShellExecute = false,
+                RedirectStandardOutput = true,
+                RedirectStandardError = true,
+            };
+            using (var folder = new TestFolder())
+            using (var server = Process.Start(start))
+            {
+                server.BeginOutputReadLine();
+                server.BeginErrorReadLine();
+                try
+                {
+                    var url = $"http://127.0.0.1:{port}/";
+                    for (var i = 0; i < 120 && !server.HasExited; i++)
+                    {
+                        try
+                        {
+                            using (var client = new TcpClient())
+                            {
+                                client.Connect(IPAddress.Loopback, port);
+                                break;
+                            }
+                        }
+                        catch (SocketException)
+                        {
+                            await Task.Delay(250);
+                        }
+                    }
+
+                    var builder = new ContainerBuilder();
+                    builder.RegisterUpdateContext(new PortalConnectionInfo { Url = url });
+                    var provider = builder.Build().Resolve<IPortalConfigurationProvider>();
+
+                    var configuration = await provider.GetPortalConfiguration(url);
+
+                    var portal = Assert.Single(configuration.Portals.Items);
+                    Assert.Equal(new Guid(portalGuid), portal.Guid);
+                    Assert.Equal(File.ReadAllText(Path.Combine(root.FullName, "out", "download", "Portals.xml")), File.ReadAllText(folder.Combine("Portals.xml")));
+                    var missing = await Assert.ThrowsAsync<WebException>(() => WebRequest.CreateHttp(url + "download/Nothing.xml").GetResponseAsync());
+                    Assert.Equal(HttpStatusCode.NotFound, ((HttpWebResponse)missing.Response).StatusCode);
+                }
+                finally
+                {
+                    server.Kill();
+                    server.WaitForExit();
+                }
             }
         }
     }
