@@ -155,7 +155,7 @@ namespace Nortavex.Connectivity.Mime.Mail
 
             if (decryptionCertificate == null)
             {
-                return (message, EmailDecryptionStatus.CertificateDoesNotExist);
+                return (message, EmailDecryptionStatus.CanNotDecrypt);
             }
 
             var smime = new Smime();
@@ -166,16 +166,16 @@ namespace Nortavex.Connectivity.Mime.Mail
             catch (Exception exception)
             {
                 trace.Error(exception, "Failed to decrypt email.");
-                return (message, EmailDecryptionStatus.CertificateDoesNotExist);
+                return (message, EmailDecryptionStatus.CanNotDecrypt);
             }
 
             if (decryptionCertificate.NotAfter >= DateTime.Today)
             {
-                return (message, EmailDecryptionStatus.Success);
+                return (message, EmailDecryptionStatus.Decrypted);
             }
             else
             {
-                return (message, EmailDecryptionStatus.ExpiredCertificate);
+                return (message, EmailDecryptionStatus.DecryptedInvalidCertificate);
             }
         }
 
@@ -232,8 +232,8 @@ namespace Nortavex.Connectivity.Mime.Mail
                 if (signatureCertificateMetadata?.Active == true)
                 {
                     // Убираем ошибки, связанные с недоверием сертификата.
-                    signatureStatus &= ~DigitalSignatureStatus.NoTrustToSignerCertificate;
-                    signatureStatus &= ~DigitalSignatureStatus.NoTrustToCertificateAuthority;
+                    signatureStatus &= ~DigitalSignatureStatus.VerificationCertificateUntrusted;
+                    signatureStatus &= ~DigitalSignatureStatus.Untrusted;
                 }
             }
             catch (MailBeeCertificateException smimeCertificateException)
@@ -242,19 +242,19 @@ namespace Nortavex.Connectivity.Mime.Mail
                 if (signatureCertificate != null && !signatureCertificate.Verify())
                 {
                     // Проблема с сертификатом. Отмечаем как ошибку проверки подписи.
-                    signatureStatus |= DigitalSignatureStatus.VerificationFailed;
+                    signatureStatus |= DigitalSignatureStatus.Unverified;
                 }
                 else
                 {
                     // Неизвестная проблема... Такое тоже может быть. Ведь есть разница, почему MailBeeCertificateException бросается, а эксепшн отдельно бросать смысла нет. Вдруг в будущем появятся новые ошибки...
                     trace.Error(smimeCertificateException, "Failed to verify email.");
-                    signatureStatus |= DigitalSignatureStatus.Error;
+                    signatureStatus |= DigitalSignatureStatus.Unverified;
                 }
             }
             catch (Exception exception)
             {
                 trace.Error(exception, "Failed to verify email.");
-                signatureStatus |= DigitalSignatureStatus.Error;
+                signatureStatus |= DigitalSignatureStatus.Unverified;
             }
             finally
             {
