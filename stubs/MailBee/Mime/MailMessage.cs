@@ -87,6 +87,20 @@ namespace MailBee.Mime
             set => this.mime.Date = new DateTimeOffset(value);
         }
 
+        /// <summary>When the message arrived: the date of the topmost Received header, or
+        /// default(DateTime) without one.</summary>
+        public DateTime DateReceived
+        {
+            get
+            {
+                var received = this.mime.Headers[HeaderId.Received];
+                var semicolon = received?.LastIndexOf(';') ?? -1;
+                return semicolon >= 0 && MimeKit.Utils.DateUtils.TryParse(received.Substring(semicolon + 1), out var date)
+                    ? date.LocalDateTime
+                    : default(DateTime);
+            }
+        }
+
         /// <summary>The address a read receipt goes to (Disposition-Notification-To).</summary>
         public string ConfirmRead
         {
