@@ -63,7 +63,7 @@ namespace Nortavex.Connectivity.Mime.Tests
 			ContainerFactory.RegisterInstance(x => knownCertificates.Object);
 
 			var helper = new SmimeHelper(null);
-			var message = new MailMessage { Subject = "Offer", BodyPlainText = "Price: 100" };
+			var message = new MailMessage { Subject = "Offer", BodyHtmlText = "<p>Price: 100</p>" };
 			message.From.AsString = "Anna <anna@example.test>";
 			message.To.AsString = "bob@example.test";
 			var raw = helper.Sign(message, AccountId).GetMessageRawData();
@@ -74,7 +74,7 @@ namespace Nortavex.Connectivity.Mime.Tests
 			Assert.Equal(DigitalSignatureStatus.Signed, result.SignatureStatus);
 			Assert.Equal(EmailDecryptionStatus.None, result.DecryptionStatus);
 			Assert.Equal(3, result.CertificateData.Id);
-			Assert.Equal("Price: 100", result.Message.BodyPlainText.Trim());
+			Assert.Equal("<p>Price: 100</p>", result.Message.BodyHtmlText);
 
 			var changed = new MailMessage();
 			changed.LoadMessage(Encoding.ASCII.GetBytes(Encoding.ASCII.GetString(raw).Replace("Price: 100", "Price: 900")));

@@ -32,8 +32,6 @@ namespace MailBee.Mime
             }
         }
 
-        public override string ToString() => this.AsString;
-
         internal static EmailAddress From(MailboxAddress mailbox) =>
             new EmailAddress { Email = mailbox?.Address, DisplayName = mailbox?.Name };
 

@@ -41,7 +41,7 @@ namespace MailBee.Mime
         /// <summary>The media type without parameters, e.g. "text/calendar".</summary>
         public string ContentType => this.Entity.ContentType.MimeType.ToLowerInvariant();
 
-        public string ContentID => this.Entity.ContentId;
+        internal string ContentID => this.Entity.ContentId;
 
         public bool IsInline =>
             this.Entity.ContentDisposition != null

@@ -183,7 +183,6 @@ namespace MailBee.Mime
                     return HtmlText.ToPlain(this.html, this.parser.HtmlToPlainOptions);
                 return this.plain ?? string.Empty;
             }
-            set { this.plain = value; this.BodyChanged(); }
         }
 
         public bool IsSigned =>
