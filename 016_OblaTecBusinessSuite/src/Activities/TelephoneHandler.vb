@@ -271,7 +271,7 @@ Namespace Activities
         ''' Only voice-capable lines are listed, the same filter OpenTapiLine applies. The list is
         ''' empty when TAPI was not initialized and is sorted with the default string comparer.
         ''' </summary>
-        Public Function GetAddresses() As IReadOnlyList(Of String) Implements ITelephoneHandler.GetAddresses
+        Public Function GetAddresses() As IReadOnlyList(Of String)
             Dim theAddresses As New List(Of String)
             If MyTAPI IsNot Nothing Then
                 For Each aLine As TapiLine In MyTAPI.Lines

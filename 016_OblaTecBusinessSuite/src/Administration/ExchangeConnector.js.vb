@@ -20,7 +20,7 @@ Public Class ExchangeConnector
 
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
-        Me.Properties.GetByClass("ExternalConnectorExchange_AuthorizationMode").SetListItemsFromEnum(GetType(ExchangeAuthorizationMode), "ExchangeAuthorizationMode_")
+        Me.Properties.Item("ExternalConnectorExchange_AuthorizationMode").SetListItemsFromEnum(GetType(ExchangeAuthorizationMode), "ExchangeAuthorizationMode_")
     End Sub
 
     Protected Overrides Sub OnLayoutComplete()
@@ -32,7 +32,7 @@ Public Class ExchangeConnector
 
     Private Sub UpdateAuthPages()
 
-        Dim authorize = Me.Properties.GetByClass("ExternalConnectorExchange_AuthorizationMode").ValueAsInt32 = ExchangeAuthorizationMode.OAuth2Microsoft
+        Dim authorize = Me.Properties.Item("ExternalConnectorExchange_AuthorizationMode").ValueAsInt32 = ExchangeAuthorizationMode.OAuth2Microsoft
         If Me.Host IsNot Nothing Then
             ' Hides the whole auth container, not single pages, because only one mode has
             ' settings.
@@ -40,8 +40,8 @@ Public Class ExchangeConnector
         End If
 
         ' Authority URL and password are required only in OAuth2 Microsoft mode.
-        Me.Properties.GetByClass("ExternalConnectorExchange_AuthorityUrl").RequiresValue = authorize
-        Me.Properties.GetByClass("Runtime_ExternalConnector_Password").RequiresValue = authorize
+        Me.Properties.Item("ExternalConnectorExchange_AuthorityUrl").RequiresValue = authorize
+        Me.Properties.Item("Runtime_ExternalConnector_Password").RequiresValue = authorize
 
     End Sub
 
@@ -57,8 +57,8 @@ Public Class ExchangeConnector
 
                 ' The default is filled in only when the field is empty, so a tenant-specific URL
                 ' already entered survives switching modes back and forth.
-                If sender.ValueAsInt32 = ExchangeAuthorizationMode.OAuth2Microsoft AndAlso String.IsNullOrEmpty(Properties.GetByClass("ExternalConnectorExchange_AuthorityUrl").ValueAsString) Then
-                    Me.Properties.GetByClass("ExternalConnectorExchange_AuthorityUrl").Value = "https://login.microsoftonline.com/common"
+                If sender.ValueAsInt32 = ExchangeAuthorizationMode.OAuth2Microsoft AndAlso String.IsNullOrEmpty(Properties.Item("ExternalConnectorExchange_AuthorityUrl").ValueAsString) Then
+                    Me.Properties.Item("ExternalConnectorExchange_AuthorityUrl").Value = "https://login.microsoftonline.com/common"
 
                 End If
 

@@ -181,7 +181,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Function
 
 	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub SaveCopyAs()
+	Public Overridable Sub SaveCopyAs() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SaveCopyAs
 		Dim fullfilename As String = ""
 
 		Try
@@ -215,7 +215,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' Checkout document and change state
 	''' </summary>
 	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub CheckOut()
+	Public Overridable Sub CheckOut() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.CheckOut
 		Try
 			Me.CheckAccess(Me.DisplayFilename)
 		Catch ex As Exception When Me.Application.Interactive AndAlso (Me.Silent = False) AndAlso (Me.SuppressSubRequests = False)
@@ -309,7 +309,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' perform the actual user choice, and can also be used if no user choice is requested
 	''' </summary>
 	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub EditDocument()
+	Public Overridable Sub EditDocument() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.EditDocument
 		If (IsSerialLetter() AndAlso IsSerialLetterDocumentOpened()) Then
 			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
 			Exit Sub
@@ -370,7 +370,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Sub
 
 	<CallableAction(CallableActionMode.m_readonly)>
-	Public Overridable Sub PrintDocument()
+	Public Overridable Sub PrintDocument() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.PrintDocument
 		WriteDocumentProtocol(DocumentActionType.Print)
 
 		OpenDocument(Me.GetDocumentCopy(), "print")
@@ -435,7 +435,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' Checkin document and release the lock
 	''' </summary>
 	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub CheckIn()
+	Public Overridable Sub CheckIn() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.CheckIn
 		' Check-in needs the lock by this user on this machine, plus the checked-out file on disk.
 		If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 			If Not File.Exists(GetLocalCheckoutFileName()) Then
@@ -465,7 +465,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Sub
 
 	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub UndoCheckOut()
+	Public Overridable Sub UndoCheckOut() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.UndoCheckOut
 		If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 		Else
 			If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID) Then
@@ -519,7 +519,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Sub
 
 	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub CheckInAndContinue()
+	Public Overridable Sub CheckInAndContinue() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.CheckInAndContinue
 		Try
 			PutFile(False)
 		Catch ex As OblaTec.BW2Browser.BusinessObjects.BW2CancelledException
@@ -1272,10 +1272,10 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	End Function
 
-	Public Sub SetAttachedToID(id As Long)
+	Public Sub SetAttachedToID(id As Long) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SetAttachedToID
 		Me.Properties("Document_AttachmentOf_Item_ID").Value = id
 	End Sub
-	Public Sub SetAttachedToID(id As ResolveID)
+	Public Sub SetAttachedToID(id As ResolveID) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SetAttachedToID
 		Me.Properties("Document_AttachmentOf_Item_ID").Value = id
 	End Sub
 
@@ -1298,7 +1298,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Get
 	End Property
 
-	Public ReadOnly Property IsLinkedDocument As Boolean
+	Public ReadOnly Property IsLinkedDocument As Boolean Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.IsLinkedDocument
 		Get
 			Return Not Me.IsAttachment
 		End Get
@@ -1350,7 +1350,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Return FileManager.GetFileBytes(Me.GetDocumentCopy())
 	End Function
 
-	Public Function GetDocumentCopy() As String
+	Public Function GetDocumentCopy() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetDocumentCopy
 		' Return a filename to a file where a copy of the document is stored
 
 		Dim filename As String
@@ -1560,7 +1560,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	Public Overridable Sub OpenDocument(filename As String, Optional verb As String = "open") Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.OpenDocument
+	Public Overridable Sub OpenDocument(filename As String, Optional verb As String = "open")
 		If verb = "open" Then WriteDocumentProtocol(DocumentActionType.Open)
 		Dim fileInfo As FileInfo = New FileInfo(filename)
 		' A serial letter whose docinfo file exists next to the document is opened through Word
@@ -1657,13 +1657,13 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	End Function
 
-	Public Overridable Function GetLocalCheckoutFileName() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalCheckoutFileName
+	Public Overridable Function GetLocalCheckoutFileName() As String
 		Return Me.GetLocalCheckoutPath() & Me.DisplayFilename
 	End Function
-	Public Overridable Function GetLocalCheckoutPath() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalCheckoutPath
+	Public Overridable Function GetLocalCheckoutPath() As String
 		Return GetDocumentBasePath() & "CheckedOut\" & Me.Document_GUID & "\"
 	End Function
-	Public Overridable Function GetLocalCopyPath() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalCopyPath
+	Public Overridable Function GetLocalCopyPath() As String
 		Dim Path As String = GetDocumentBasePath() & "Copy\" & Me.Document_GUID & "\"
 		Dim f As String = If(Me.DisplayFilename, "")
 
@@ -1704,7 +1704,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End If
 	End Function
 
-	Public Overridable Function GetLocalTempFileName(AdditionalGuid As String) As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalTempFileName
+	Public Overridable Function GetLocalTempFileName(AdditionalGuid As String) As String
 		Dim Path As String
 		Path = GetDocumentBasePath() & "Copy\" & Me.Document_GUID & "_" & AdditionalGuid & "_"
 		Dim fn As String = Me.DisplayFilename
@@ -1738,7 +1738,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Get
 	End Property
 
-	Public Overridable Sub PutFile(Optional release As Boolean = False) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.PutFile
+	Public Overridable Sub PutFile(Optional release As Boolean = False)
 		' Only the user holding the lock may upload. The machine is not checked here.
 		If (CLng(Properties("Document_Lock_User_ID").Value) <> Portal.User.ID) Then
 			Throw New BW2Exception("DocumentNotCheckedOut")
@@ -1862,7 +1862,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	Public Overridable Sub GetFile(localpath As String) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetFile
+	Public Overridable Sub GetFile(localpath As String)
 		Dim guidfilename As String
 
 		Try
@@ -1997,7 +1997,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 #End Region
 
 	<CallableAction(CallableActionMode.m_readonly)>
-	Public Overridable Function GetDocumentVersionCopy(version As DocumentVersion) As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetDocumentVersionCopy
+	Public Overridable Function GetDocumentVersionCopy(version As DocumentVersion) As String
 		Dim path As String = version.Path
 
 		Dim copyFilename = Me.GetDocumentBasePath() & "Copy\" & Me.Document_GUID & "_" & version.GUID & "\" & version.DisplayFilename

@@ -457,7 +457,7 @@ Namespace Search
       Return ""
     End Function
 
-    Public Overridable Sub GetProperiesHTML(buf As StringBuilder, table As Tools.Table) Implements IRichContentItem.GetProperiesHTML
+    Public Overridable Sub GetProperiesHTML(buf As StringBuilder, table As Tools.Table)
 
     End Sub
 

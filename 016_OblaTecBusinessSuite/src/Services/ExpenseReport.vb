@@ -78,11 +78,11 @@ Namespace Services
 			' A new report starts In Progress with rate 1, in the base currency, which cannot be
 			' changed. Company and site are copied from an employee that is already set.
 			If Me.ID = 0 Then
-				Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id
-				Me.Properties.ItemByName("PurchaseDocument_Number").AllowManagedUpdate = True
-				Me.Properties.ItemByName("PurchaseDocument_CurrencyRate").ManagedValue = 1
-				Me.Properties.ItemByName("PurchaseDocument_Currency_Id").Value = ContainerFactory.GetItem(Of ICurrencyCalculator)(Nothing).BaseCurrency.Id
-				Me.Properties.ItemByName("PurchaseDocument_Currency_Id").ReadOnly = True
+				Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id
+				Me.Properties.Item("PurchaseDocument_Number").AllowManagedUpdate = True
+				Me.Properties.Item("PurchaseDocument_CurrencyRate").ManagedValue = 1
+				Me.Properties.Item("PurchaseDocument_Currency_Id").Value = ContainerFactory.GetItem(Of ICurrencyCalculator)(Nothing).BaseCurrency.Id
+				Me.Properties.Item("PurchaseDocument_Currency_Id").ReadOnly = True
 				UpdatePersonnelData()
 			End If
 			' Runs for every report so mandatory fields follow the stored reimbursable flag.
@@ -104,7 +104,7 @@ Namespace Services
 				Select Case reason.Name
 					Case "PurchaseDocument_Status_Dimension_ID"
 						' Expenses can be added only while the report is In Progress.
-						Me.Menus(AddExpensesMenuKey).Enabled = CType(Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").Value, Long) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id
+						Me.Menus(AddExpensesMenuKey).Enabled = CType(Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").Value, Long) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id
 				End Select
 			End If
 		End Sub
@@ -192,7 +192,7 @@ Namespace Services
 				Select Case e.Name
 					Case "MenuItem.DeleteItem"
 						e.Handled = True
-						If CLng(Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").Value) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id Then
+						If CLng(Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").Value) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id Then
 							DeleteExpenseReportItems(TG)
 							' Recomputing lines unlocks the employee and reimbursable fields when
 							' the last expense was removed.
@@ -245,8 +245,8 @@ Namespace Services
                             ' only the latest one, so the Finally block closes the item that was
                             ' open when an exception occurred.
                             bi = MyBase.OpenItem(IDs(i), BusinessItem.OpenStyle.ExclusiveLock, Nothing)
-                            bi.Properties.ItemByName("Expense_ExpenseReport_ID").ManagedValue = Nothing
-                            bi.Properties.ItemByName("Expense_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseStatusSubmitted.Id
+                            bi.Properties.Item("Expense_ExpenseReport_ID").ManagedValue = Nothing
+                            bi.Properties.Item("Expense_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseStatusSubmitted.Id
                             bi.SaveAndCloseToDBScript(DBS, False)
                         Next
                         DBS.Execute()
@@ -275,15 +275,15 @@ Namespace Services
         ''' </summary>
         Protected Overrides Sub SetAccountRelatedProperties()
             MyBase.SetAccountRelatedProperties()
-            If Me.Properties.ItemByName("PurchaseDocument_Taxcode_ID").IsEmpty Then
+            If Me.Properties.Item("PurchaseDocument_Taxcode_ID").IsEmpty Then
                 If Me.CompanyId <> 0 Then
                     ' The tax code comes from the company's expense report tax code.
-                    Me.Properties.ItemByName("PurchaseDocument_Taxcode_ID").Value = Portal.Cache.GetItemID(Me.CompanyId, "[{Company_ExpenseReport_Taxcode_ID}]")
+                    Me.Properties.Item("PurchaseDocument_Taxcode_ID").Value = Portal.Cache.GetItemID(Me.CompanyId, "[{Company_ExpenseReport_Taxcode_ID}]")
                 End If
             End If
 
-            If Me.Properties.ItemByName("ExpenseReport_Product_ID").IsEmpty Then
-                Dim accountId As Long = Me.Properties.ItemByName("PurchaseDocument_Account_ID").ValueAsInt64
+            If Me.Properties.Item("ExpenseReport_Product_ID").IsEmpty Then
+                Dim accountId As Long = Me.Properties.Item("PurchaseDocument_Account_ID").ValueAsInt64
                 If accountId <> 0 Then
                     ' Product and variant come from the account's purchase product. They are set
                     ' only when exactly one account row is found.
@@ -291,8 +291,8 @@ Namespace Services
                     If tbl.RowCount = 1 Then
                         Dim productId As Long = tbl.GetValue(0, "Account_Purchase_Product_ID")
                         Dim productVariantId As Long = tbl.GetValue(0, "Account_Purchase_ProductVariant_ID")
-                        Me.Properties.ItemByName("ExpenseReport_Product_ID").Value = productId
-                        Me.Properties.ItemByName("RuntimePV_ExpenseReport_ProductVariant_ID").Value = productVariantId
+                        Me.Properties.Item("ExpenseReport_Product_ID").Value = productId
+                        Me.Properties.Item("RuntimePV_ExpenseReport_ProductVariant_ID").Value = productVariantId
                     End If
                 End If
             End If
@@ -304,26 +304,26 @@ Namespace Services
 			' chosen for that employee and that mode, and the creditor invoice checks each expense
 			' against the employee.
 			If Not MyBase.ReadOnly Then
-				Me.Properties.ItemByName("PurchaseDocument_Personnel_ID").ReadOnly = Me.HasLines
-				Me.Properties.ItemByName("ExpenseReport_Reimbursable").ReadOnly = Me.HasLines
+				Me.Properties.Item("PurchaseDocument_Personnel_ID").ReadOnly = Me.HasLines
+				Me.Properties.Item("ExpenseReport_Reimbursable").ReadOnly = Me.HasLines
 			End If
 
 			' The menu may not exist yet when this runs, so its key is checked before use.
 			If Me.Menus.KeyExists(AddExpensesMenuKey) Then
-				Me.Menus.ItemByName(AddExpensesMenuKey).Enabled = Not MyBase.ReadOnly AndAlso CType(Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").Value, Long) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id
+				Me.Menus.Item(AddExpensesMenuKey).Enabled = Not MyBase.ReadOnly AndAlso CType(Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").Value, Long) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id
 			End If
 
 		End Sub
 
 		Protected Overrides Sub SetAutoNumberFilter()
 			MyBase.SetAutoNumberFilter()
-			Me.Properties.ItemByName("Runtime_AutoNumberFilter").ManagedValue = "PurchaseDocument_Number_ExpenseReport"
+			Me.Properties.Item("Runtime_AutoNumberFilter").ManagedValue = "PurchaseDocument_Number_ExpenseReport"
 		End Sub
 
 		Protected Overrides Function CheckFinancialAccountCurrencyIsValid() As Boolean
 			' A non-reimbursable report has its financial account cleared by
 			' ResetReimbursementValues, so the currency check is skipped for it.
-			If Not Me.Properties.ItemByName("ExpenseReport_Reimbursable").ValueAsBoolean Then
+			If Not Me.Properties.Item("ExpenseReport_Reimbursable").ValueAsBoolean Then
 				Return True
 			End If
 			Return MyBase.CheckFinancialAccountCurrencyIsValid()
@@ -340,16 +340,16 @@ Namespace Services
 		''' </summary>
 		Private Sub UpdatePersonnelData()
 
-			Dim personnelID As Long = CLng(Me.Properties.ItemByName("PurchaseDocument_Personnel_ID").Value)
+			Dim personnelID As Long = CLng(Me.Properties.Item("PurchaseDocument_Personnel_ID").Value)
 			If personnelID <> 0 Then
 				Dim sql As String = "SELECT Personnel_Company_ID, Personnel_CompanySite_ID, Personnel_Account_ID FROM terpPersonnels WHERE Personnel_ID = " & personnelID
 				Dim dt As Table = Portal.GetTable(sql)
 
 				If dt.RowCount > 0 Then
-					Me.Properties.ItemByName("PurchaseDocument_Company_ID").Value = CLng(dt.GetValue("Personnel_Company_ID"))
-					Me.Properties.ItemByName("PurchaseDocument_CompanySite_ID").Value = CLng(dt.GetValue("Personnel_CompanySite_ID"))
-					If Me.Properties.ItemByName("ExpenseReport_Reimbursable").ValueAsBoolean Then
-						Me.Properties.ItemByName("PurchaseDocument_Account_ID").Value = CLng(dt.GetValue("Personnel_Account_ID"))
+					Me.Properties.Item("PurchaseDocument_Company_ID").Value = CLng(dt.GetValue("Personnel_Company_ID"))
+					Me.Properties.Item("PurchaseDocument_CompanySite_ID").Value = CLng(dt.GetValue("Personnel_CompanySite_ID"))
+					If Me.Properties.Item("ExpenseReport_Reimbursable").ValueAsBoolean Then
+						Me.Properties.Item("PurchaseDocument_Account_ID").Value = CLng(dt.GetValue("Personnel_Account_ID"))
 					End If
 				End If
 
@@ -366,8 +366,8 @@ Namespace Services
 		Private Sub UpdateHasLines()
 			Dim setMeansOfPayment As Boolean = False
 			Dim setReimbursementCurrency As Boolean = False
-			Dim isReimbursible As Boolean = Me.Properties.ItemByName("ExpenseReport_Reimbursable").ValueAsBoolean
-			If Me.ID <> 0 AndAlso CLng(Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").Value) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id Then
+			Dim isReimbursible As Boolean = Me.Properties.Item("ExpenseReport_Reimbursable").ValueAsBoolean
+			If Me.ID <> 0 AndAlso CLng(Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").Value) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id Then
 				Dim dt As Table = Me.Portal.GetTable("SELECT TOP 1 Expense_Reimbursement_Currency_ID, Expense_MeansOfPayment_ID " & "FROM terpExpenses " & "WHERE Expense_ExpenseReport_ID=" & Me.ID)
 				' With no lines both flags are set, so currency and means of payment are both
 				' cleared.
@@ -382,8 +382,8 @@ Namespace Services
 						If datasource <> 0 Then
 							' The header is written only when the value differs, which avoids
 							' needless property changes.
-							If CLng(Me.Properties.ItemByName("ExpenseReport_Reimbursement_Currency_ID").Value) <> datasource Then
-								Me.Properties.ItemByName("ExpenseReport_Reimbursement_Currency_ID").ManagedValue = datasource
+							If CLng(Me.Properties.Item("ExpenseReport_Reimbursement_Currency_ID").Value) <> datasource Then
+								Me.Properties.Item("ExpenseReport_Reimbursement_Currency_ID").ManagedValue = datasource
 							End If
 						Else
 							' A reimbursable report needs a reimbursement currency on its
@@ -393,8 +393,8 @@ Namespace Services
 						setReimbursementCurrency = True
 					Else
 						Dim datasource As Long = CLng(dt.GetValue("Expense_MeansOfPayment_ID"))
-						If CLng(Me.Properties.ItemByName("ExpenseReport_MeansOfPayment_ID").Value) <> datasource Then
-							Me.Properties.ItemByName("ExpenseReport_MeansOfPayment_ID").ManagedValue = datasource
+						If CLng(Me.Properties.Item("ExpenseReport_MeansOfPayment_ID").Value) <> datasource Then
+							Me.Properties.Item("ExpenseReport_MeansOfPayment_ID").ManagedValue = datasource
 						End If
 						setMeansOfPayment = True
 					End If
@@ -402,13 +402,13 @@ Namespace Services
 				' setMeansOfPayment means the means of payment is the kept value, so the
 				' reimbursement currency is cleared. For example, a non-reimbursable report with
 				' lines gets the first expense's means of payment and reimbursement currency 0.
-				If setMeansOfPayment AndAlso CLng(Me.Properties.ItemByName("ExpenseReport_Reimbursement_Currency_ID").Value) <> 0 Then
-					Me.Properties.ItemByName("ExpenseReport_Reimbursement_Currency_ID").ManagedValue = 0
+				If setMeansOfPayment AndAlso CLng(Me.Properties.Item("ExpenseReport_Reimbursement_Currency_ID").Value) <> 0 Then
+					Me.Properties.Item("ExpenseReport_Reimbursement_Currency_ID").ManagedValue = 0
 				End If
 				' setReimbursementCurrency is the mirror case: the currency is kept and the means
 				' of payment cleared.
-				If setReimbursementCurrency AndAlso CLng(Me.Properties.ItemByName("ExpenseReport_MeansOfPayment_ID").Value) <> 0 Then
-					Me.Properties.ItemByName("ExpenseReport_MeansOfPayment_ID").ManagedValue = 0
+				If setReimbursementCurrency AndAlso CLng(Me.Properties.Item("ExpenseReport_MeansOfPayment_ID").Value) <> 0 Then
+					Me.Properties.Item("ExpenseReport_MeansOfPayment_ID").ManagedValue = 0
 				End If
 			Else
 				m_HasLines = False
@@ -423,17 +423,17 @@ Namespace Services
 		''' </summary>
 		Private Sub ResetReimbursementValues()
 
-			Me.Properties.ItemByName("PurchaseDocument_Account_ID").ManagedValue = 0
-			Me.Properties.ItemByName("PurchaseDocument_AccountPaymentDetail_ID").ManagedValue = 0
-			Me.Properties.ItemByName("PurchaseDocument_BankAccount_ID").ManagedValue = 0
-			Me.Properties.ItemByName("PurchaseDocument_FinancialAccount_ID").ManagedValue = 0
-			Me.Properties.ItemByName("PurchaseDocument_DateDue").ManagedValue = Date.MinValue
-			Me.Properties.ItemByName("PurchaseDocument_TaxCode_ID").ManagedValue = 0
-			Me.Properties.ItemByName("PurchaseDocument_PaymentCondition_ID").ManagedValue = 0
-			Me.Properties.ItemByName("ExpenseReport_Product_ID").ManagedValue = 0
-			Me.Properties.ItemByName("ExpenseReport_ProductVariant_ID").ManagedValue = 0
-			Me.Properties.ItemByName("ExpenseReport_Reimbursement_Currency_ID").ManagedValue = 0
-			Me.Properties.ItemByName("ExpenseReport_AmountTotalReimbursementCurrency").ManagedValue = 0
+			Me.Properties.Item("PurchaseDocument_Account_ID").ManagedValue = 0
+			Me.Properties.Item("PurchaseDocument_AccountPaymentDetail_ID").ManagedValue = 0
+			Me.Properties.Item("PurchaseDocument_BankAccount_ID").ManagedValue = 0
+			Me.Properties.Item("PurchaseDocument_FinancialAccount_ID").ManagedValue = 0
+			Me.Properties.Item("PurchaseDocument_DateDue").ManagedValue = Date.MinValue
+			Me.Properties.Item("PurchaseDocument_TaxCode_ID").ManagedValue = 0
+			Me.Properties.Item("PurchaseDocument_PaymentCondition_ID").ManagedValue = 0
+			Me.Properties.Item("ExpenseReport_Product_ID").ManagedValue = 0
+			Me.Properties.Item("ExpenseReport_ProductVariant_ID").ManagedValue = 0
+			Me.Properties.Item("ExpenseReport_Reimbursement_Currency_ID").ManagedValue = 0
+			Me.Properties.Item("ExpenseReport_AmountTotalReimbursementCurrency").ManagedValue = 0
 
 		End Sub
 
@@ -447,22 +447,22 @@ Namespace Services
         ''' </summary>
         Private Sub UpdateReimbursementRequirements()
 
-            Dim IsReimbursible As Boolean = CBool(Me.Properties.ItemByName("ExpenseReport_Reimbursable").Value)
-            Me.Properties.ItemByName("PurchaseDocument_Account_ID").RequiresValue = IsReimbursible
-            Me.Properties.ItemByName("PurchaseDocument_AccountPaymentDetail_ID").RequiresValue = IsReimbursible
-            Me.Properties.ItemByName("PurchaseDocument_BankAccount_ID").RequiresValue = IsReimbursible
-            Me.Properties.ItemByName("PurchaseDocument_FinancialAccount_ID").RequiresValue = IsReimbursible
-            Me.Properties.ItemByName("PurchaseDocument_DateDue").RequiresValue = IsReimbursible
-            Me.Properties.ItemByName("ExpenseReport_Product_ID").RequiresValue = IsReimbursible
-            Me.Properties.ItemByName("ExpenseReport_ProductVariant_ID").RequiresValue = IsReimbursible
-            Me.Properties.ItemByName("PurchaseDocument_TaxCode_ID").RequiresValue = IsReimbursible
+            Dim IsReimbursible As Boolean = CBool(Me.Properties.Item("ExpenseReport_Reimbursable").Value)
+            Me.Properties.Item("PurchaseDocument_Account_ID").RequiresValue = IsReimbursible
+            Me.Properties.Item("PurchaseDocument_AccountPaymentDetail_ID").RequiresValue = IsReimbursible
+            Me.Properties.Item("PurchaseDocument_BankAccount_ID").RequiresValue = IsReimbursible
+            Me.Properties.Item("PurchaseDocument_FinancialAccount_ID").RequiresValue = IsReimbursible
+            Me.Properties.Item("PurchaseDocument_DateDue").RequiresValue = IsReimbursible
+            Me.Properties.Item("ExpenseReport_Product_ID").RequiresValue = IsReimbursible
+            Me.Properties.Item("ExpenseReport_ProductVariant_ID").RequiresValue = IsReimbursible
+            Me.Properties.Item("PurchaseDocument_TaxCode_ID").RequiresValue = IsReimbursible
 
         End Sub
 
         Private Sub UpdateReimbursementContainerVisibility()
             ' Host is Nothing when the report has no form, and then only properties are updated.
             If Not Me.Host Is Nothing Then
-                If CBool(Me.Properties.ItemByName("ExpenseReport_Reimbursable").Value) Then
+                If CBool(Me.Properties.Item("ExpenseReport_Reimbursable").Value) Then
                     Me.Host.Container("ReimbursementContainer").Visible = True
                 Else
                     Me.Host.Container("ReimbursementContainer").Visible = False
@@ -476,19 +476,19 @@ Namespace Services
 
         <CallableAction(CallableActionMode.Default)>
         Public Sub ReportExpenses()
-            If CLng(Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").Value) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id Then
+            If CLng(Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").Value) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id Then
                 Dim bi As BusinessItem = Me.CreateItem(CustomerServices.Objects.ReportExpensesWizard.Guid, False)
-                bi.Properties.ItemByName("Runtime_Personnel_ID").Value = CLng(Me.Properties.ItemByName("PurchaseDocument_Personnel_ID").Value)
-                bi.Properties.ItemByName("Runtime_Reimbursable").Value = CByte(Me.Properties.ItemByName("ExpenseReport_Reimbursable").Value)
-                If Me.Properties.ItemByName("ExpenseReport_Reimbursable").ValueAsBoolean Then
-                    bi.Properties.ItemByName("Runtime_Currency_ID").Value = CLng(Me.Properties.ItemByName("PurchaseDocument_Currency_ID").Value)
-                    bi.Properties.ItemByName("Runtime_Currency_ID").ReadOnly = True
+                bi.Properties.Item("Runtime_Personnel_ID").Value = CLng(Me.Properties.Item("PurchaseDocument_Personnel_ID").Value)
+                bi.Properties.Item("Runtime_Reimbursable").Value = CByte(Me.Properties.Item("ExpenseReport_Reimbursable").Value)
+                If Me.Properties.Item("ExpenseReport_Reimbursable").ValueAsBoolean Then
+                    bi.Properties.Item("Runtime_Currency_ID").Value = CLng(Me.Properties.Item("PurchaseDocument_Currency_ID").Value)
+                    bi.Properties.Item("Runtime_Currency_ID").ReadOnly = True
                 Else
-                    bi.Properties.ItemByName("Runtime_MeansOfPayment_ID").Value = CLng(Me.Properties.ItemByName("ExpenseReport_MeansOfPayment_ID").Value)
-                    bi.Properties.ItemByName("Runtime_MeansOfPayment_ID").ReadOnly = True
-                    bi.Properties.ItemByName("Runtime_Currency_ID").ReadOnly = True
+                    bi.Properties.Item("Runtime_MeansOfPayment_ID").Value = CLng(Me.Properties.Item("ExpenseReport_MeansOfPayment_ID").Value)
+                    bi.Properties.Item("Runtime_MeansOfPayment_ID").ReadOnly = True
+                    bi.Properties.Item("Runtime_Currency_ID").ReadOnly = True
                 End If
-                bi.Properties.ItemByName("Runtime_Company_ID").Value = CLng(Me.Properties.ItemByName("PurchaseDocument_Company_ID").Value)
+                bi.Properties.Item("Runtime_Company_ID").Value = CLng(Me.Properties.Item("PurchaseDocument_Company_ID").Value)
 
                 bi.ShowDialog()
                 ' The wizard may have linked expenses, so lines are recomputed before saving.
@@ -505,10 +505,10 @@ Namespace Services
             Me.Save()
             If HasLines() Then
                 ' Release also sets the edit status to Released and stamps the user and time.
-                Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseReportStatusReleased.Id
-                Me.Properties.ItemByName("PurchaseDocument_Edit_Status_Dimension_ID").ManagedValue = Nortavex.Business.Constants.Purchase.Dimensions.EditStatusReleased.Id
-                Me.Properties.ItemByName("ExpenseReport_Released_Personnel_ID").ManagedValue = Portal.CurrentInstance.User.ID
-                Me.Properties.ItemByName("ExpenseReport_Released_Date").ManagedValue = Date.Now
+                Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseReportStatusReleased.Id
+                Me.Properties.Item("PurchaseDocument_Edit_Status_Dimension_ID").ManagedValue = Nortavex.Business.Constants.Purchase.Dimensions.EditStatusReleased.Id
+                Me.Properties.Item("ExpenseReport_Released_Personnel_ID").ManagedValue = Portal.CurrentInstance.User.ID
+                Me.Properties.Item("ExpenseReport_Released_Date").ManagedValue = Date.Now
                 Me.SetReadOnly()
                 Me.Save()
             End If
@@ -519,9 +519,9 @@ Namespace Services
         Public Sub SetStatus_Approved()
             ' Approval stamps the visa user and time. The edit status stays as set at release.
             ' CreateCreditorInvoiceToDBScript requires this status.
-            Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseReportStatusApproved.Id
-            Me.Properties.ItemByName("ExpenseReport_Visa_Personnel_ID").ManagedValue = Portal.CurrentInstance.User.ID
-            Me.Properties.ItemByName("ExpenseReport_Visa_Date").ManagedValue = Date.Now
+            Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseReportStatusApproved.Id
+            Me.Properties.Item("ExpenseReport_Visa_Personnel_ID").ManagedValue = Portal.CurrentInstance.User.ID
+            Me.Properties.Item("ExpenseReport_Visa_Date").ManagedValue = Date.Now
             Me.SetReadOnly()
             Me.Save()
         End Sub
@@ -531,13 +531,13 @@ Namespace Services
             ' Transfers are undone first. If the user declines, the exception leaves status and
             ' stamps unchanged.
             Me.OnBeforeSetEditableStatus()
-            Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id
-            Me.Properties.ItemByName("PurchaseDocument_Edit_Status_Dimension_ID").ManagedValue = Nortavex.Business.Constants.Purchase.Dimensions.EditStatusInProcess.Id
+            Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id
+            Me.Properties.Item("PurchaseDocument_Edit_Status_Dimension_ID").ManagedValue = Nortavex.Business.Constants.Purchase.Dimensions.EditStatusInProcess.Id
             ' Going back to In Progress clears both the release and the visa stamps.
-            Me.Properties.ItemByName("ExpenseReport_Visa_Personnel_ID").ManagedValue = Nothing
-            Me.Properties.ItemByName("ExpenseReport_Visa_Date").ManagedValue = Nothing
-            Me.Properties.ItemByName("ExpenseReport_Released_Personnel_ID").ManagedValue = Nothing
-            Me.Properties.ItemByName("ExpenseReport_Released_Date").ManagedValue = Nothing
+            Me.Properties.Item("ExpenseReport_Visa_Personnel_ID").ManagedValue = Nothing
+            Me.Properties.Item("ExpenseReport_Visa_Date").ManagedValue = Nothing
+            Me.Properties.Item("ExpenseReport_Released_Personnel_ID").ManagedValue = Nothing
+            Me.Properties.Item("ExpenseReport_Released_Date").ManagedValue = Nothing
             Me.SetReadOnly()
             Me.Save()
         End Sub
@@ -644,13 +644,13 @@ Namespace Services
         ''' the report's currency and reimbursement financial account.
         ''' </summary>
         Protected Function CreateCreditorInvoiceToDBScript(dbs As DBScript) As String
-            If Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").ValueAsInt64 <> CustomerServices.Dimensions.ExpenseReportStatusApproved.Id Then
+            If Me.Properties.Item("PurchaseDocument_Status_Dimension_ID").ValueAsInt64 <> CustomerServices.Dimensions.ExpenseReportStatusApproved.Id Then
                 Throw New InvalidOperationException("Cannot create a creditor invoice from an expense report in other status than [Approved]")
             End If
-            If Not Me.Properties.ItemByName("ExpenseReport_Reimbursable").ValueAsBoolean Then
+            If Not Me.Properties.Item("ExpenseReport_Reimbursable").ValueAsBoolean Then
                 Throw New InvalidOperationException("Cannot create a creditor invoice from a non-reimbursable expense report")
             End If
-            If Me.Properties.ItemByName("ExpenseReport_Reimbursement_PurchaseDocument_ID").ValueAsInt64 <> 0 Then
+            If Me.Properties.Item("ExpenseReport_Reimbursement_PurchaseDocument_ID").ValueAsInt64 <> 0 Then
                 Throw New InvalidOperationException("Expense report is already linked with a creditor invoice")
             End If
 
@@ -673,9 +673,9 @@ Namespace Services
             End If
 
             '--- Initialize the creditor invoice data ---
-            Dim personnelId As Long = Me.Properties.ItemByName("PurchaseDocument_Personnel_ID").ValueAsInt64
-            Dim financialAccountId As Long = Me.Properties.ItemByName("PurchaseDocument_FinancialAccount_ID").ValueAsInt64
-            Dim taxcodeId As Long = Me.Properties.ItemByName("PurchaseDocument_Taxcode_ID").ValueAsInt64
+            Dim personnelId As Long = Me.Properties.Item("PurchaseDocument_Personnel_ID").ValueAsInt64
+            Dim financialAccountId As Long = Me.Properties.Item("PurchaseDocument_FinancialAccount_ID").ValueAsInt64
+            Dim taxcodeId As Long = Me.Properties.Item("PurchaseDocument_Taxcode_ID").ValueAsInt64
             If taxcodeId = 0 Then
                 Throw New InvalidOperationException("Expense report has no tax code")
             End If
@@ -701,25 +701,25 @@ Namespace Services
 
             '--- Create creditor invoice object ---
             Dim biInvoice As Invoice = DirectCast(Me.CreateItem(Nortavex.Business.Constants.Purchase.Objects.Invoice.Guid, False), Invoice)
-            biInvoice.Properties.ItemByName("PurchaseDocument_Company_ID").ManagedValue = Me.Properties.ItemByName("PurchaseDocument_Company_ID").Value
-            biInvoice.Properties.ItemByName("PurchaseDocument_CompanySite_ID").ManagedValue = Me.Properties.ItemByName("PurchaseDocument_CompanySite_ID").Value
+            biInvoice.Properties.Item("PurchaseDocument_Company_ID").ManagedValue = Me.Properties.Item("PurchaseDocument_Company_ID").Value
+            biInvoice.Properties.Item("PurchaseDocument_CompanySite_ID").ManagedValue = Me.Properties.Item("PurchaseDocument_CompanySite_ID").Value
 
             ' The invoice number is the report number plus the employee short name, for example
             ' "ER-12 - JD".
-            Dim subject As String = Portal.Cache.GetItemTextMedium(Me.BusinessObject.ID) & " " & Me.Properties.ItemByName("PurchaseDocument_Number").ValueAsString & " " & Portal.Cache.GetItemTextMedium(Me.Properties.ItemByName("PurchaseDocument_Personnel_ID").ValueAsInt64)
-            Dim documentNumber As String = Me.Properties.ItemByName("PurchaseDocument_Number").ValueAsString & " - " & Portal.Cache.GetItemText(Me.Properties.ItemByName("PurchaseDocument_Personnel_ID").ValueAsInt64, "[{Personnel_ShortName}]")
-            biInvoice.Properties.ItemByName("PurchaseDocument_Number").ManagedValue = documentNumber
+            Dim subject As String = Portal.Cache.GetItemTextMedium(Me.BusinessObject.ID) & " " & Me.Properties.Item("PurchaseDocument_Number").ValueAsString & " " & Portal.Cache.GetItemTextMedium(Me.Properties.Item("PurchaseDocument_Personnel_ID").ValueAsInt64)
+            Dim documentNumber As String = Me.Properties.Item("PurchaseDocument_Number").ValueAsString & " - " & Portal.Cache.GetItemText(Me.Properties.Item("PurchaseDocument_Personnel_ID").ValueAsInt64, "[{Personnel_ShortName}]")
+            biInvoice.Properties.Item("PurchaseDocument_Number").ManagedValue = documentNumber
 
-            biInvoice.Properties.ItemByName("PurchaseDocument_Subject").Value = subject
-            biInvoice.Properties.ItemByName("PurchaseDocument_Account_ID").ManagedValue = Me.Properties.ItemByName("PurchaseDocument_Account_ID").Value
-            biInvoice.Properties.ItemByName("PurchaseDocument_BankAccount_ID").ManagedValue = Me.Properties.ItemByName("PurchaseDocument_BankAccount_ID").Value
-            Dim invoiceCurrencyId As Long = Me.Properties.ItemByName("ExpenseReport_Reimbursement_Currency_ID").ValueAsInt64
-            biInvoice.Properties.ItemByName("PurchaseDocument_AccountPaymentDetail_ID").ManagedValue = Me.Properties.ItemByName("PurchaseDocument_AccountPaymentDetail_ID").Value
-            biInvoice.Properties.ItemByName("PurchaseDocument_Currency_ID").ManagedValue = invoiceCurrencyId
-            biInvoice.Properties.ItemByName("PurchaseDocument_Date").ManagedValue = Me.Properties.ItemByName("PurchaseDocument_Date").Value
-            biInvoice.Properties.ItemByName("PurchaseDocument_FinancialAccount_ID").ManagedValue = financialAccountId
-            biInvoice.Properties.ItemByName("PurchaseDocument_Taxcode_ID").ManagedValue = taxcodeId
-            biInvoice.Properties.ItemByName("PurchaseDocument_PaymentCondition_ID").ManagedValue = Me.Properties.ItemByName("PurchaseDocument_PaymentCondition_ID").Value
+            biInvoice.Properties.Item("PurchaseDocument_Subject").Value = subject
+            biInvoice.Properties.Item("PurchaseDocument_Account_ID").ManagedValue = Me.Properties.Item("PurchaseDocument_Account_ID").Value
+            biInvoice.Properties.Item("PurchaseDocument_BankAccount_ID").ManagedValue = Me.Properties.Item("PurchaseDocument_BankAccount_ID").Value
+            Dim invoiceCurrencyId As Long = Me.Properties.Item("ExpenseReport_Reimbursement_Currency_ID").ValueAsInt64
+            biInvoice.Properties.Item("PurchaseDocument_AccountPaymentDetail_ID").ManagedValue = Me.Properties.Item("PurchaseDocument_AccountPaymentDetail_ID").Value
+            biInvoice.Properties.Item("PurchaseDocument_Currency_ID").ManagedValue = invoiceCurrencyId
+            biInvoice.Properties.Item("PurchaseDocument_Date").ManagedValue = Me.Properties.Item("PurchaseDocument_Date").Value
+            biInvoice.Properties.Item("PurchaseDocument_FinancialAccount_ID").ManagedValue = financialAccountId
+            biInvoice.Properties.Item("PurchaseDocument_Taxcode_ID").ManagedValue = taxcodeId
+            biInvoice.Properties.Item("PurchaseDocument_PaymentCondition_ID").ManagedValue = Me.Properties.Item("PurchaseDocument_PaymentCondition_ID").Value
 
             ' The invoice total is the sum of the reimbursement amounts. The company-currency
             ' total is each service cost plus its tax.
@@ -739,17 +739,17 @@ Namespace Services
                 Throw New InvalidOperationException("Total amount in invoice currency is zero. Creditor invoice cannot be created")
             End If
             ' Same currency as the company requires equal totals and rate 1.
-            If biInvoice.Properties.ItemByName("PurchaseDocument_Currency_ID").ValueAsInt64 = biInvoice.Properties.ItemByName("PurchaseDocument_CC_Currency_ID").ValueAsInt64 Then
+            If biInvoice.Properties.Item("PurchaseDocument_Currency_ID").ValueAsInt64 = biInvoice.Properties.Item("PurchaseDocument_CC_Currency_ID").ValueAsInt64 Then
                 If invoiceTotalAmountCc <> invoiceTotalAmount Then
-                    Throw New InvalidOperationException(String.Format("Total amounts in invoice currency and company currency should be the same if document and company currencies are equal. Expense report [{0}], currency [{1}], amount [{2:f2}], amount cc [{3:f2}]", Me.Properties.ItemByName("PurchaseDocument_Number").ValueAsString, invoiceCurrencyId, invoiceTotalAmount, invoiceTotalAmountCc))
+                    Throw New InvalidOperationException(String.Format("Total amounts in invoice currency and company currency should be the same if document and company currencies are equal. Expense report [{0}], currency [{1}], amount [{2:f2}], amount cc [{3:f2}]", Me.Properties.Item("PurchaseDocument_Number").ValueAsString, invoiceCurrencyId, invoiceTotalAmount, invoiceTotalAmountCc))
                 End If
-                biInvoice.Properties.ItemByName("PurchaseDocument_Input_CurrencyRate").ManagedValue = 1
+                biInvoice.Properties.Item("PurchaseDocument_Input_CurrencyRate").ManagedValue = 1
             Else
                 ' Otherwise the rate is derived from the totals: 216.00 company currency over
                 ' 200.00 invoice currency gives 1.08.
-                biInvoice.Properties.ItemByName("PurchaseDocument_Input_CurrencyRate").ManagedValue = invoiceTotalAmountCc / invoiceTotalAmount
+                biInvoice.Properties.Item("PurchaseDocument_Input_CurrencyRate").ManagedValue = invoiceTotalAmountCc / invoiceTotalAmount
             End If
-            biInvoice.Properties.ItemByName("PurchaseDocument_InvoiceTotal").Value = invoiceTotalAmount
+            biInvoice.Properties.Item("PurchaseDocument_InvoiceTotal").Value = invoiceTotalAmount
 
             ' The header is queued before the lines, so the lines can point to it through
             ' ResolveID.
@@ -785,7 +785,7 @@ Namespace Services
             biInvoice.CloseToDBScript(dbs)
 
             ' ResolveID stands for the invoice's id, which exists only once the script runs.
-            Me.Properties.ItemByName("ExpenseReport_Reimbursement_PurchaseDocument_ID").ManagedValue = New ResolveID(biInvoice.UniqueId)
+            Me.Properties.Item("ExpenseReport_Reimbursement_PurchaseDocument_ID").ManagedValue = New ResolveID(biInvoice.UniqueId)
             Me.SaveAndCloseToDBScript(dbs, False)
             ' Must follow the link, because the status query treats a report without a linked
             ' invoice as still needing one.
@@ -805,32 +805,32 @@ Namespace Services
             End If
 
             Dim biInvoiceLine As BusinessItem = biInvoice.CreateDocumentItem()
-            biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_PurchaseDocument_ID").Value = New ResolveID(biInvoice.UniqueId)
-            biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_Product_ID").Value = Me.Properties.ItemByName("ExpenseReport_Product_ID").ValueAsInt64
-            biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_ProductVariant_ID").Value = Me.Properties.ItemByName("ExpenseReport_ProductVariant_ID").ValueAsInt64
-            biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_FinancialAccount_ID").Value = financialAccountId
-            biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_Taxcode_ID").Value = Me.Properties.ItemByName("PurchaseDocument_Taxcode_ID").ValueAsInt64
-            biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_Prize").Value = amount
+            biInvoiceLine.Properties.Item("PurchaseDocumentItem_PurchaseDocument_ID").Value = New ResolveID(biInvoice.UniqueId)
+            biInvoiceLine.Properties.Item("PurchaseDocumentItem_Product_ID").Value = Me.Properties.Item("ExpenseReport_Product_ID").ValueAsInt64
+            biInvoiceLine.Properties.Item("PurchaseDocumentItem_ProductVariant_ID").Value = Me.Properties.Item("ExpenseReport_ProductVariant_ID").ValueAsInt64
+            biInvoiceLine.Properties.Item("PurchaseDocumentItem_FinancialAccount_ID").Value = financialAccountId
+            biInvoiceLine.Properties.Item("PurchaseDocumentItem_Taxcode_ID").Value = Me.Properties.Item("PurchaseDocument_Taxcode_ID").ValueAsInt64
+            biInvoiceLine.Properties.Item("PurchaseDocumentItem_Prize").Value = amount
             ' The line is priced at the reimbursement amount with quantity 1. The tax is already
             ' part of that amount, so the computed line tax must be 0.
-            biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_ExplicitPrizing").Value = True
-            biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_Quantity").Value = 1
+            biInvoiceLine.Properties.Item("PurchaseDocumentItem_ExplicitPrizing").Value = True
+            biInvoiceLine.Properties.Item("PurchaseDocumentItem_Quantity").Value = 1
 
-            Dim amountTax As Decimal = biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_AmountTax").ValueAsDecimal
+            Dim amountTax As Decimal = biInvoiceLine.Properties.Item("PurchaseDocumentItem_AmountTax").ValueAsDecimal
             If amountTax <> 0 Then
                 Throw New InvalidOperationException(String.Format("Creditor invoice lines should value tax amount 0. Actual tax amount [{0:f2}]", amountTax))
             End If
-            Dim amountLineCC As Decimal = biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_AmountCC").ValueAsDecimal
+            Dim amountLineCC As Decimal = biInvoiceLine.Properties.Item("PurchaseDocumentItem_AmountCC").ValueAsDecimal
             ' The amounts the line computes must match the summed expense amounts exactly; any
             ' rounding difference aborts the invoice.
             If amountLineCC <> amountCC Then
                 Throw New InvalidOperationException(String.Format("Creditor invoice line has a wrong amount in company currency. Actual [{0:f2}], expected [{1:f2}]", amountLineCC, amountCC))
             End If
-            Dim amountLineBC As Decimal = biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_AmountBC").ValueAsDecimal
+            Dim amountLineBC As Decimal = biInvoiceLine.Properties.Item("PurchaseDocumentItem_AmountBC").ValueAsDecimal
             If amountLineBC <> amountBC Then
                 Throw New InvalidOperationException(String.Format("Creditor invoice line has a wrong amount in base currency. Actual [{0:f2}], expected [{1:f2}]", amountLineBC, amountBC))
             End If
-            Dim amountLineFAC As Decimal = biInvoiceLine.Properties.ItemByName("PurchaseDocumentItem_AmountFAC").ValueAsDecimal
+            Dim amountLineFAC As Decimal = biInvoiceLine.Properties.Item("PurchaseDocumentItem_AmountFAC").ValueAsDecimal
             If amountLineFAC <> amountFAC Then
                 Throw New InvalidOperationException(String.Format("Creditor invoice line has a wrong amount in financial account currency. Actual [{0:f2}], expected [{1:f2}]", amountLineFAC, amountFAC))
             End If

@@ -17,10 +17,10 @@ Public Class MailConnector
 
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
-        Me.Properties.GetByClass("ExternalConnectorMail_AuthorizationMode").SetListItemsFromEnum(GetType(MailAccountAuthorizationMode), "MailAccountAuthorizationMode_")
+        Me.Properties.Item("ExternalConnectorMail_AuthorizationMode").SetListItemsFromEnum(GetType(MailAccountAuthorizationMode), "MailAccountAuthorizationMode_")
         ' Only a new record gets mode 0 as its default. A saved record keeps its stored mode.
         If ID = 0 Then
-            Me.Properties.GetByClass("ExternalConnectorMail_AuthorizationMode").Value = 0L
+            Me.Properties.Item("ExternalConnectorMail_AuthorizationMode").Value = 0L
         End If
 
         Dim secureProtocols As New OblaTec.BW2Browser.Tools.ListItems(True)
@@ -30,11 +30,11 @@ Public Class MailConnector
             secureProtocols.Add(protocol, Portal.Translation.GetFieldCurrentCaption(String.Format("EmailAccount_SecureProtocol_{0}", protocol), "").ToString())
         Next
 
-        Me.Properties.GetByClass("ExternalConnectorMail_MailSecureProtocol").ListItems = secureProtocols
-        Me.Properties.GetByClass("ExternalConnectorMail_MailSecureProtocol").ListStrict = True
+        Me.Properties.Item("ExternalConnectorMail_MailSecureProtocol").ListItems = secureProtocols
+        Me.Properties.Item("ExternalConnectorMail_MailSecureProtocol").ListStrict = True
         ' SMTP gets a clone rather than the same list object as the mail protocol.
-        Me.Properties.GetByClass("ExternalConnectorMail_SmtpSecureProtocol").ListItems = CType(secureProtocols.Clone(), OblaTec.BW2Browser.Tools.ListItems)
-        Me.Properties.GetByClass("ExternalConnectorMail_SmtpSecureProtocol").ListStrict = True
+        Me.Properties.Item("ExternalConnectorMail_SmtpSecureProtocol").ListItems = CType(secureProtocols.Clone(), OblaTec.BW2Browser.Tools.ListItems)
+        Me.Properties.Item("ExternalConnectorMail_SmtpSecureProtocol").ListStrict = True
     End Sub
 
     Protected Overrides Sub OnLayoutComplete()
@@ -48,7 +48,7 @@ Public Class MailConnector
 
         ' Runs on layout and on every mode change, so the visible pages and required fields always
         ' follow the current mode.
-        Dim mam = CType(Me.Properties.GetByClass("ExternalConnectorMail_AuthorizationMode").ValueAsInt32, MailAccountAuthorizationMode)
+        Dim mam = CType(Me.Properties.Item("ExternalConnectorMail_AuthorizationMode").ValueAsInt32, MailAccountAuthorizationMode)
         ' Host can be Nothing when there is no UI. The RequiresValue flags below are still set, so
         ' validation follows the mode either way.
         If Me.Host IsNot Nothing Then
@@ -57,9 +57,9 @@ Public Class MailConnector
             Me.Host.Page("AuthContainer", "BasicPage").Visible = mam = MailAccountAuthorizationMode.Basic
         End If
 
-        Me.Properties.GetByClass("ExternalConnectorMail_AuthorityUrl").RequiresValue = mam = MailAccountAuthorizationMode.OAuth2Microsoft
+        Me.Properties.Item("ExternalConnectorMail_AuthorityUrl").RequiresValue = mam = MailAccountAuthorizationMode.OAuth2Microsoft
 
-        Me.Properties.GetByClass("Runtime_ExternalConnector_Password").RequiresValue = mam = MailAccountAuthorizationMode.OAuth2Google
+        Me.Properties.Item("Runtime_ExternalConnector_Password").RequiresValue = mam = MailAccountAuthorizationMode.OAuth2Google
 
     End Sub
 
@@ -77,23 +77,23 @@ Public Class MailConnector
                 ' it when it is empty.
                 If sender.ValueAsInt32 = MailAccountAuthorizationMode.OAuth2Microsoft Then
 
-                    Me.Properties.GetByClass("ExternalConnectorMail_AuthorityUrl").Value = "https://login.microsoftonline.com/common"
-                    Me.Properties.GetByClass("Runtime_ExternalConnector_Password").Value = "00000000-0000-0000-0000-000000000000"
+                    Me.Properties.Item("ExternalConnectorMail_AuthorityUrl").Value = "https://login.microsoftonline.com/common"
+                    Me.Properties.Item("Runtime_ExternalConnector_Password").Value = "00000000-0000-0000-0000-000000000000"
 
-                    Me.Properties.GetByClass("ExternalConnectorMail_SmtpAuthentication_Dimension_ID").Value = Constants.Activities.Dimensions.SmtpAuthenticationMethodOAuth2.Id
+                    Me.Properties.Item("ExternalConnectorMail_SmtpAuthentication_Dimension_ID").Value = Constants.Activities.Dimensions.SmtpAuthenticationMethodOAuth2.Id
                 End If
 
                 If sender.ValueAsInt32 = MailAccountAuthorizationMode.OAuth2Google Then
-                    Me.Properties.GetByClass("ExternalConnectorMail_AuthorityUrl").Value = Nothing
-                    Me.Properties.GetByClass("ExternalConnectorMail_SmtpAuthentication_Dimension_ID").Value = Constants.Activities.Dimensions.SmtpAuthenticationMethodOAuth2.Id
+                    Me.Properties.Item("ExternalConnectorMail_AuthorityUrl").Value = Nothing
+                    Me.Properties.Item("ExternalConnectorMail_SmtpAuthentication_Dimension_ID").Value = Constants.Activities.Dimensions.SmtpAuthenticationMethodOAuth2.Id
                 End If
 
                 ' Basic clears both OAuth fields and sets the SMTP auth method to 0, so no OAuth2
                 ' setting is left behind.
                 If sender.ValueAsInt32 = MailAccountAuthorizationMode.Basic Then
-                    Me.Properties.GetByClass("ExternalConnectorMail_AuthorityUrl").Value = Nothing
-                    Me.Properties.GetByClass("Runtime_ExternalConnector_Password").Value = Nothing
-                    Me.Properties.GetByClass("ExternalConnectorMail_SmtpAuthentication_Dimension_ID").Value = 0
+                    Me.Properties.Item("ExternalConnectorMail_AuthorityUrl").Value = Nothing
+                    Me.Properties.Item("Runtime_ExternalConnector_Password").Value = Nothing
+                    Me.Properties.Item("ExternalConnectorMail_SmtpAuthentication_Dimension_ID").Value = 0
                 End If
         End Select
 
@@ -102,7 +102,7 @@ Public Class MailConnector
     Protected Overrides Sub OnSaveInternal(ByVal dbs As DBScript, ByVal propertyResolver As Hashtable)
 
         ' Only saved connectors whose mode changed. A new connector has no users to reset.
-        If Not ID = 0 AndAlso Properties.GetByClass("ExternalConnectorMail_AuthorizationMode").HasChanged Then
+        If Not ID = 0 AndAlso Properties.Item("ExternalConnectorMail_AuthorizationMode").HasChanged Then
 
 
             ' The server event below refers to this result set by the name

@@ -33,13 +33,13 @@ Public MustInherit Class MailConnectorAccount
         ' New accounts start inactive and become active only by authorizing, or by hand in Basic
         ' mode.
         If Me.ID = 0 Then
-            Me.Properties.GetByClass("ExternalConnectorUser_Active").Value = False
+            Me.Properties.Item("ExternalConnectorUser_Active").Value = False
         End If
 
         ' When opened under a connector, the mode is taken from the parent. Otherwise OnAfterOpen
         ' reads it from the query below.
         If Me.Parent IsNot Nothing AndAlso Me.Parent.Properties.Exists("ExternalConnectorMail_AuthorizationMode") Then
-            Me.AuthorizationMode = Me.Parent.Properties.GetByClass("ExternalConnectorMail_AuthorizationMode").Value
+            Me.AuthorizationMode = Me.Parent.Properties.Item("ExternalConnectorMail_AuthorizationMode").Value
         End If
 
     End Sub
@@ -58,7 +58,7 @@ WHERE ExternalConnectorUser_ID=" & ItemID)
     Protected Overrides Sub OnSaveInternal(ByVal dbs As DBScript, ByVal propertyResolver As Hashtable)
         MyBase.OnSaveInternal(dbs, propertyResolver)
 
-        If Properties.GetByClass("ExternalConnectorUser_EmailAccount_ID").HasChanged Then
+        If Properties.Item("ExternalConnectorUser_EmailAccount_ID").HasChanged Then
 
             Dim mailAccountID As String
             ' A new record has no ID yet, so its ID is resolved through its GUID when the script
@@ -74,7 +74,7 @@ WHERE ExternalConnectorUser_ID=" & ItemID)
             ' The BOID filter limits the uniqueness check to mail connector users. Rows of other
             ' connector types may use the same email account.
             Dim strCheck = "SELECT ExternalConnectorUser_ID FROM terpExternalConnectorsUsers 
-WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.GetByClass("ExternalConnectorUser_EmailAccount_ID").ValueAsInt64 &
+WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.Item("ExternalConnectorUser_EmailAccount_ID").ValueAsInt64 &
 " AND ExternalConnectorUser_BOID IN (" & String.Join(",", Constants.Connectivity.Groups.MailConnectorUsers.MemberIds) & ") " +
 "AND ExternalConnectorUser_ID <>" + mailAccountID
             dbs.AddCheck(CheckType.OnlyOneRow, strCheck)
@@ -117,7 +117,7 @@ WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.GetByClass("Externa
         End If
 
         ' A username is required only in Basic mode. The OAuth actions fill it in themselves.
-        Me.Properties.GetByClass("ExternalConnectorUser_Username").RequiresValue = AuthorizationEnabled() AndAlso AuthorizationMode = MailAccountAuthorizationMode.Basic
+        Me.Properties.Item("ExternalConnectorUser_Username").RequiresValue = AuthorizationEnabled() AndAlso AuthorizationMode = MailAccountAuthorizationMode.Basic
 
     End Sub
 
@@ -128,15 +128,15 @@ WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.GetByClass("Externa
         Select Case sender.Name
             ' Toggling Active clears the auth error date and count, and recomputes read-only.
             Case "ExternalConnectorUser_Active"
-                Me.Properties.GetByClass("ExternalConnectorUser_AuthErrorDate").ManagedValue = Nothing
-                Me.Properties.GetByClass("ExternalConnectorUser_AuthErrorCount").ManagedValue = 0
+                Me.Properties.Item("ExternalConnectorUser_AuthErrorDate").ManagedValue = Nothing
+                Me.Properties.Item("ExternalConnectorUser_AuthErrorCount").ManagedValue = 0
                 SetReadOnly()
             Case "ExternalConnectorUser_EmailAccount_ID"
                 ' Linking a different email account or user deactivates the account. In OAuth
                 ' modes it then has to be authorized again, because SetReadOnly locks Active.
-                Me.Properties.GetByClass("ExternalConnectorUser_Active").ManagedValue = False
+                Me.Properties.Item("ExternalConnectorUser_Active").ManagedValue = False
             Case "ExternalConnectorUser_User_ID"
-                Me.Properties.GetByClass("ExternalConnectorUser_Active").ManagedValue = False
+                Me.Properties.Item("ExternalConnectorUser_Active").ManagedValue = False
         End Select
     End Sub
 
@@ -146,7 +146,7 @@ WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.GetByClass("Externa
         ' OrElse binds looser than AndAlso. Active is locked when the form is read-only, or when
         ' the account is inactive in a non-Basic mode. So in OAuth modes only an authorize action
         ' can turn it on.
-        Me.Properties.GetByClass("ExternalConnectorUser_Active").ReadOnly = Me.ReadOnly OrElse Me.Properties.GetByClass("ExternalConnectorUser_Active").ValueAsBoolean = False AndAlso CType(AuthorizationMode, Integer) <> MailAccountAuthorizationMode.Basic
+        Me.Properties.Item("ExternalConnectorUser_Active").ReadOnly = Me.ReadOnly OrElse Me.Properties.Item("ExternalConnectorUser_Active").ValueAsBoolean = False AndAlso CType(AuthorizationMode, Integer) <> MailAccountAuthorizationMode.Basic
 
     End Sub
 
@@ -173,14 +173,14 @@ WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.GetByClass("Externa
 
             Me.Save()
 
-            Dim connectorID As Long = Me.Properties.GetByClass("ExternalConnectorUser_ExternalConnector_ID").Value
+            Dim connectorID As Long = Me.Properties.Item("ExternalConnectorUser_ExternalConnector_ID").Value
             Dim strSql = "SELECT ExternalConnector_PasswordEncrypted, ExternalConnector_PasswordSalt, ExternalConnectorMail_AuthorityUrl " &
  " FROM terpExternalConnectorsMail " &
  " INNER JOIN terpExternalConnectors ON ExternalConnectorMail_ID = ExternalConnector_ID" &
  " WHERE ExternalConnectorMail_ID=" & connectorID
             Dim ExternalConnectorsTable = Me.GetTable(strSql)
-            Me.Properties.GetByClass("Runtime_ExternalConnector_PasswordEncrypted").Value = ExternalConnectorsTable.GetValue("ExternalConnector_PasswordEncrypted")
-            Me.Properties.GetByClass("Runtime_ExternalConnector_PasswordSalt").Value = ExternalConnectorsTable.GetValue("ExternalConnector_PasswordSalt")
+            Me.Properties.Item("Runtime_ExternalConnector_PasswordEncrypted").Value = ExternalConnectorsTable.GetValue("ExternalConnector_PasswordEncrypted")
+            Me.Properties.Item("Runtime_ExternalConnector_PasswordSalt").Value = ExternalConnectorsTable.GetValue("ExternalConnector_PasswordSalt")
 
 
             Dim authorityUrl As String = ExternalConnectorsTable.GetValue("ExternalConnectorMail_AuthorityUrl")
@@ -194,13 +194,13 @@ WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.GetByClass("Externa
 
             m_tokenSource = New CancellationTokenSource
 
-            Dim userId As Long = Me.Properties.GetByClass("ExternalConnectorUser_User_ID").ValueAsInt64
+            Dim userId As Long = Me.Properties.Item("ExternalConnectorUser_User_ID").ValueAsInt64
             Dim authResult = Await Me.GetMicrosoftAuthorizationHelper(clientSecret, authorityUrl).Authorize(Me.ID, m_tokenSource.Token)
             Dim accessToken = System.Text.Encoding.UTF8.GetString(authResult.Token)
 
-            Me.Properties.GetByClass("ExternalConnectorUser_Username").Value = authResult.UserName
-            Me.Properties.GetByClass("Runtime_ExternalConnectorUser_Password").Value = accessToken
-            Me.Properties.GetByClass("ExternalConnectorUser_Active").Value = True
+            Me.Properties.Item("ExternalConnectorUser_Username").Value = authResult.UserName
+            Me.Properties.Item("Runtime_ExternalConnectorUser_Password").Value = accessToken
+            Me.Properties.Item("ExternalConnectorUser_Active").Value = True
             Me.Save()
             Me.GetInteractive(Of IInteractive).ShowInformation(New ShowInformationInfo With {.Message = "SuccessfullyAuthorized"})
         Catch ex As Nortavex.LocalizableException
@@ -223,12 +223,12 @@ WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.GetByClass("Externa
         Try
             Save()
 
-            Dim connectorID As Long = Properties.GetByClass("ExternalConnectorUser_ExternalConnector_ID").Value
+            Dim connectorID As Long = Properties.Item("ExternalConnectorUser_ExternalConnector_ID").Value
             Dim strSql = "SELECT [ExternalConnector_PasswordEncrypted], [ExternalConnector_PasswordSalt] FROM terpExternalConnectors " &
  "WHERE ExternalConnector_ID=" & connectorID
             Dim ExternalConnectorsTable = GetTable(strSql)
-            Properties.GetByClass("Runtime_ExternalConnector_PasswordEncrypted").Value = ExternalConnectorsTable.GetValue("ExternalConnector_PasswordEncrypted")
-            Properties.GetByClass("Runtime_ExternalConnector_PasswordSalt").Value = ExternalConnectorsTable.GetValue("ExternalConnector_PasswordSalt")
+            Properties.Item("Runtime_ExternalConnector_PasswordEncrypted").Value = ExternalConnectorsTable.GetValue("ExternalConnector_PasswordEncrypted")
+            Properties.Item("Runtime_ExternalConnector_PasswordSalt").Value = ExternalConnectorsTable.GetValue("ExternalConnector_PasswordSalt")
 
             Dim clientSecret As String = DecryptPasswordProperty("Runtime_ExternalConnector_PasswordEncrypted", "Runtime_ExternalConnector_PasswordSalt", True)
             Dim password As String = DecryptPasswordProperty("ExternalConnectorUser_PasswordEncrypted", "ExternalConnectorUser_PasswordSalt", True)
@@ -237,14 +237,14 @@ WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.GetByClass("Externa
             End If
 
             m_tokenSource = New CancellationTokenSource
-            Dim userId As Long = Properties.GetByClass("ExternalConnectorUser_User_ID").ValueAsInt64
+            Dim userId As Long = Properties.Item("ExternalConnectorUser_User_ID").ValueAsInt64
             Dim accessToken = Await New GoogleMailAuthorization().Authorize(clientSecret, password, userId.ToString, Me.ID, m_tokenSource.Token)
-            Properties.GetByClass("Runtime_ExternalConnectorUser_Password").Value = accessToken
-            Properties.GetByClass("ExternalConnectorUser_Active").ManagedValue = True
+            Properties.Item("Runtime_ExternalConnectorUser_Password").Value = accessToken
+            Properties.Item("ExternalConnectorUser_Active").ManagedValue = True
 
             ' The username is the address of the linked email account, not a name returned by
             ' Google.
-            Properties.GetByClass("ExternalConnectorUser_Username").Value = GetSQLValue("SELECT EmailAccount_Email FROM terpEmailAccounts WHERE EmailAccount_ID = " & Properties.GetByClass("ExternalConnectorUser_EmailAccount_ID").ValueAsInt64)
+            Properties.Item("ExternalConnectorUser_Username").Value = GetSQLValue("SELECT EmailAccount_Email FROM terpEmailAccounts WHERE EmailAccount_ID = " & Properties.Item("ExternalConnectorUser_EmailAccount_ID").ValueAsInt64)
 
             Save()
             GetInteractive(Of IInteractive).ShowInformation(New ShowInformationInfo With {.Message = "SuccessfullyAuthorized"})

@@ -17,9 +17,9 @@ Public Class Pop3Connector
             Case "ExternalConnectorMail_AuthorizationMode"
                 ' Mode 0 clears the POP3 auth method. Every other mode sets the OAuth2 method.
                 If sender.ValueAsInt32 = 0 Then
-                    Me.Properties.GetByClass("ExternalConnectorMail_MailAuthentication_Dimension_ID").Value = 0
+                    Me.Properties.Item("ExternalConnectorMail_MailAuthentication_Dimension_ID").Value = 0
                 Else
-                    Me.Properties.GetByClass("ExternalConnectorMail_MailAuthentication_Dimension_ID").Value = Constants.Activities.Dimensions.Pop3AuthenticationMethodOAuth2.Id
+                    Me.Properties.Item("ExternalConnectorMail_MailAuthentication_Dimension_ID").Value = Constants.Activities.Dimensions.Pop3AuthenticationMethodOAuth2.Id
                 End If
 
 
