@@ -91,7 +91,7 @@ Namespace Documents
                 Dim grid As Control = Host.Control("TreeGridSearchResult")
                 If grid IsNot Nothing AndAlso TypeOf grid Is TreeGrid Then
                     Dim boi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos.Item(BO_GUID_SCANNED_DOCUMENT)
-                    If Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.Add) Then
+                    If Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Add) Then
                         Dim IdGrid As TreeGrid = DirectCast(grid, TreeGrid)
 
                         ' Add "Scan Document" menu item
@@ -279,7 +279,7 @@ Namespace Documents
         ''' </summary>
         Public Shared Function ScanDocument(ByVal Item As BusinessItem, ByVal fileName As String, Optional ByVal fileType As String = "") As String
             Dim SecurityGroupGUID As String = Item.Portal.ConfigurationInfo.BusinessObjectInfos.Item(Constants.DocumentManagement.Objects.Document.Guid).SecurityGroupGUID
-            Item.Portal.User.HasPermissionStatic(SecurityGroupGUID, ItemPermission.Add)
+            Item.Portal.User.HasPermissionStatic(SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Add)
             ClientLicenseChecker.Instance.LeaseObject(Constants.DocumentManagement.Objects.Document.Id)
 
             Dim scanner As String = Item.Portal.User.GetPlattformSetting(UserScannerMapping.USER_SETTINGS_DEFAULTSCANNERID)

@@ -150,7 +150,7 @@ Namespace KnowledgeDesktop
 
                 Dim identifierInfo As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(identifierGuid)
 
-                If Portal.User.HasPermission(identifierInfo.SecurityGroupGUID, ItemPermission.Read, identifierInfo, Nothing, Me) Then
+                If Portal.User.HasPermission(identifierInfo.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Read, identifierInfo, Nothing, Me) Then
                     resultGuids.Add(identifierGuid)
                 End If
 
@@ -1652,7 +1652,7 @@ Namespace KnowledgeDesktop
 
             Dim boi = Portal.ConfigurationInfo.BusinessObjectInfos.Item(Portal.GetItemBOID(itemId))
 
-            If Not Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.Edit, boi, itemId, Me) Then
+            If Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Edit, boi, itemId, Me) Then
                 MsgBox(GetCaptionByKey("NoEditPermissionToAddTag"), "Prime")
                 Return
             End If
@@ -2014,7 +2014,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                         If sgg <> "" Then
                             ' The security group hides the view only when the user has neither
                             ' Read nor System permission on it.
-                            If Not Portal.User.HasPermission(sgg, ItemPermission.Read) AndAlso Not Portal.User.HasPermission(sgg, ItemPermission.System) Then
+                            If Not Portal.User.HasPermission(sgg, Nortavex.ObjectModel.ItemPermission.Read) AndAlso Not Portal.User.HasPermission(sgg, Nortavex.ObjectModel.ItemPermission.System) Then
                                 SetHidden(innertable, i)
                                 hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
                                 IsHide = True
@@ -2063,11 +2063,11 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                                     ' Objects that are not items need System permission. Item
                                     ' objects need Read permission on the open item.
                                     If boi.Type = Infos.BusinessObjectInfo.ObjectType.NotItem Then
-                                        If Not Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.System, boi, 0, Nothing) Then
+                                        If Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.System, boi, 0, Nothing) Then
                                             SetHidden(innertable, i)
                                             hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
                                         End If
-                                    ElseIf Not Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.Read, boi, open_item_id) Then
+                                    ElseIf Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Read, boi, open_item_id) Then
                                         SetHidden(innertable, i)
                                         hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
                                     End If

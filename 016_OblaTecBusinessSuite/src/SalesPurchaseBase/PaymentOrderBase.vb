@@ -208,7 +208,7 @@ WHERE {3}PaymentOrderItem_PaymentOrder_ID = {4}
 AND {5}PaymentOrderItem_Status IN (
 {6}
 ,{7}
-,{8})", Prefix(), Prefix(), Prefix(), Prefix(), ID, Prefix(), CInt(PaymentOrdersItemsStatus.Pending), CInt(PaymentOrdersItemsStatus.Confirmation), CInt(PaymentOrdersItemsStatus.Rejected))
+,{8})", Prefix(), Prefix(), Prefix(), Prefix(), ID, Prefix(), CInt(PaymentOrderItemStatus.Processing), CInt(PaymentOrderItemStatus.Successful), CInt(PaymentOrderItemStatus.Failed))
 
 						' Nothing means every open item of this order.
 						If itemIds IsNot Nothing Then
@@ -234,7 +234,7 @@ AND {5}PaymentOrderItem_Status IN (
 							' Rejected items are marked failed without a bank account check. The
 							' check runs per item, so items handled before it throws stay
 							' processed.
-							If itemsTable.GetValueAsInt32(i, Prefix() & "PaymentOrderItem_Status") = PaymentOrdersItemsStatus.Rejected Then
+							If itemsTable.GetValueAsInt32(i, Prefix() & "PaymentOrderItem_Status") = PaymentOrderItemStatus.Failed Then
 								p.ConfirmFailed(itemId, Nothing)
 							Else
 								If Not BankAccountAllowsInteractiveConfirmation() Then
