@@ -14,5 +14,10 @@ namespace Nortavex.BW2Client.Extensions
 		public bool? IsAllowCancel { get; set; }
 		public BackgroundProcessKeepOpenOptions KeepOpenOptions { get; set; }
 		public bool? IsAskOnCancel { get; set; }
+
+		/// <summary>
+		/// The settings themselves, for a With block that passes the object it builds.
+		/// </summary>
+		public BackgroundProcessSettings Self => this;
 	}
 }

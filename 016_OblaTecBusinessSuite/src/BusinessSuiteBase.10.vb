@@ -337,7 +337,7 @@ Partial Public Class BusinessSuiteBase
             ' column names are spelled.
             Dim lhtValues As New Hashtable
             For lCount As Int32 = 0 To di.Table.Columns.Count - 1
-                lhtValues(di.Table.Columns(lCount).Name) = di.Table.GetValue(0, lCount)
+                lhtValues(di.Table.Columns.Column(lCount).Name) = di.Table.GetValue(0, lCount)
             Next
 
             If lhtValues.Count = 0 Then Return txt
@@ -436,7 +436,7 @@ Partial Public Class BusinessSuiteBase
 
                 Dim listHandlers As List(Of IMoveRelationHandler) = (
                     From handler In Nortavex.ContainerFactory.GetItem(Of IEnumerable(Of IMoveRelationHandler))()
-                    Where handler.CanExecuteFor(lNewGuid, lTableName, lColumnName)).ToList()
+                    Where handler.IsApplicable(lNewGuid, lTableName, lColumnName)).ToList()
 
                 ' Columns that GetRowIndex finds in the primary-key list are skipped, so
                 ' neither handlers nor the UPDATE rewrite them.

@@ -191,6 +191,13 @@ Public Class DeleteInfo
         End Set
     End Property
 
+    ''' <summary>
+    ''' The item (and its business object) whose delete this run carries out, as the item's own
+    ''' delete handler names it.
+    ''' </summary>
+    Public Property OwnerItemID As Long
+    Public Property OwnerBusinessObjectID As Long
+
     Public ReadOnly Property AdditionalDBScript As DBScript
         <System.Diagnostics.DebuggerStepThrough()> Get
             Return m_dbs

@@ -89,6 +89,11 @@ namespace Nortavex
             this.Set(name, new Argument(ArgumentKind.Plain, value));
         }
 
+        public void SetDouble(string name, double value)
+        {
+            this.Set(name, new Argument(ArgumentKind.Plain, value));
+        }
+
         public void SetDateTime(string name, DateTime value)
         {
             this.Set(name, new Argument(ArgumentKind.Plain, value));

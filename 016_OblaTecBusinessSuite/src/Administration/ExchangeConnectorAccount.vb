@@ -209,7 +209,7 @@ Namespace Administration
 
                             Dim paramValues As New List(Of Object)
                             For j As Integer = 0 To tb.Columns.Count - 1
-                                Dim colName As String = tb.Columns(j).Name
+                                Dim colName As String = tb.Columns.Column(j).Name
 
                                 ' Each key column adds "name = @n", with n counting from 1. " AND
                                 ' " goes only between conditions, e.g. "... WHERE

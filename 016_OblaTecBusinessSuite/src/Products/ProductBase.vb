@@ -220,7 +220,7 @@ Public Class ProductBase
                         BusinessSuite.Attributes.AttributeManager.CleanAttributeValues(CRD.Table)
                     End If
                     BusinessSuite.Attributes.AttributeManager.TranslateAttributeValues(CRD.Table, Portal)
-                    Dim sortColumnIndex As Integer = CRD.Table.Columns("ItemAttribute_SortOrder").Index
+                    Dim sortColumnIndex As Integer = CRD.Table.Columns.Column("ItemAttribute_SortOrder").Index
                     ' The sort index is added only once, so repeated refreshes do not stack
                     ' duplicate sort keys.
                     If Not CRD.Table.SortIndexes.Exists(sortColumnIndex) Then
@@ -1249,10 +1249,10 @@ UNION
         Dim FieldName As String = ""
         ' Translated columns show a display value, so the attribute is looked up through the
         ' column they were translated from.
-        If TG.InnerTable.Columns(CEA.ColumnIndex).IsTranslated Then
-            FieldName = TG.InnerTable.Columns(TG.InnerTable.Columns(CEA.ColumnIndex).TranslatedFrom).Name
+        If TG.InnerTable.Columns.Column(CEA.ColumnIndex).IsTranslated Then
+            FieldName = TG.InnerTable.Columns.Column(TG.InnerTable.Columns.Column(CEA.ColumnIndex).TranslatedFrom).Name
         Else
-            FieldName = TG.InnerTable.Columns(CEA.ColumnIndex).Name
+            FieldName = TG.InnerTable.Columns.Column(CEA.ColumnIndex).Name
         End If
 
         Dim relatedItem As Long = CType(TG.InnerTable.GetValue(CEA.RowIndex, ColumnName), Long)

@@ -2,6 +2,13 @@ Namespace Forms
     Partial Public Class Control
 
         ''' <summary>
+        ''' Names of control events: a grid loads its data ("RefreshingData", its argument is a
+        ''' TreeGrid.RefreshingData) and its selected row changed ("SelectionChanged").
+        ''' </summary>
+        Public Const DataRefreshingEventName As String = "RefreshingData"
+        Public Const SelectedRowChangedEventName As String = "SelectionChanged"
+
+        ''' <summary>
         ''' A translation was changed in the portal: each control updates what it shows of it.
         ''' A failing control only traces, so the other controls still get the change.
         ''' </summary>

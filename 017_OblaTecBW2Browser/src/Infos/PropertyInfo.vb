@@ -138,6 +138,12 @@ Namespace Infos
             End Get
         End Property
 
+        Public ReadOnly Property PropertyContentType() As ContentType
+            Get
+                Return m_ContentType
+            End Get
+        End Property
+
         Public ReadOnly Property ValidationRuleSQL() As String
             Get
                 Return Me.m_ValidationRuleSQL

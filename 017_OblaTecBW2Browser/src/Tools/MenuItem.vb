@@ -26,6 +26,11 @@ Public Class MenuItem
     Friend m_CurrentCaption As String
     Friend m_PictureID As String
     Friend m_PictureKeyOverlay As String
+    ''' <summary>
+    ''' The CustomData key of the ribbon placement hints ("group=...;groupText=...").
+    ''' </summary>
+    Public Const PROPERTIES_KEY As String = "RibbonProperties"
+
     Public Event OnClick(sender As MenuItem, Button As MouseButtons)
     Public Event PropertyChanged(sender As MenuItem, PropertyName As String)
     Public Event OnRemove(sender As MenuItem)

@@ -213,7 +213,7 @@ AND PurchaseDocument_DebtorRelationGuid='" & Replace(DeborRelationGuid, "'", "''
           Dim earliestClearingDate As Date = GetEarliestPossibleClearingDate()
           ' Dates before the earliest possible clearing date cannot be entered. A result of
           ' Date.MinValue is treated as no date given, so nothing is cleared.
-          Dim selectedDate As Date = Portal.InputDate(Me, "EnterClearingPaymentDate", earliestClearingDate, earliestClearingDate, Date.MaxValue, "EnterClearingPaymentDateTitle", "msgbox2", Nothing)
+          Dim selectedDate As Date = OblaTec.BW2Browser.Application.InputDate(Me, "EnterClearingPaymentDate", earliestClearingDate, earliestClearingDate, Date.MaxValue, "EnterClearingPaymentDateTitle", "msgbox2", Nothing)
           If selectedDate > Date.MinValue Then
             Dim clearingService As ICreditorClearingService = ContainerFactory.GetItem(Of ICreditorClearingService)()
             Dim parameters As ClearingParameters = CreateClearingParameters()

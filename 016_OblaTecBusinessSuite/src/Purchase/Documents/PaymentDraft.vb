@@ -53,7 +53,7 @@ Namespace Purchase.Documents
                         Dim tableAccountPaymentDetail As Table = GetTable("SELECT AccountPaymentDetail_PaymentChargingRule_Dimension_ID, AccountPaymentDetail_AccountNumber FROM terpAccountsPaymentDetails WHERE AccountPaymentDetail_ID=" & sender.ValueAsInt64)
                         ' The charging rule state depends on the bank account, the method type and
                         ' the detail's account number.
-                        Dim paymentChargingRulePropertyState As AccountPaymentDetailsUtils.PaymentChargingRulePropertyState = AccountPaymentDetailsUtils.GetChargingRulePropertyState(Me.Portal, BankAccountId, paymentDetailBoId, tableAccountPaymentDetail.GetValueAsString(0, "AccountPaymentDetail_AccountNumber"))
+                        Dim paymentChargingRulePropertyState As ChargingRulePropertyValueState = AccountPaymentDetailsUtils.GetChargingRulePropertyState(Me.Portal, BankAccountId, paymentDetailBoId, tableAccountPaymentDetail.GetValueAsString(0, "AccountPaymentDetail_AccountNumber"))
                         AccountPaymentDetailsUtils.ResetChargingRule(paymentChargingRulePropertyState, Properties("PurchaseDocument_PaymentChargingRule_Dimension_ID"), tableAccountPaymentDetail.GetValueAsInt64(0, "AccountPaymentDetail_PaymentChargingRule_Dimension_ID"))
                     End If
             End Select

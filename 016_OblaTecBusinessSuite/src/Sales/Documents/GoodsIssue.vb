@@ -38,7 +38,7 @@ Namespace Sales.Documents
 #Region "OnLayout"
 
         Protected Overrides Sub OnLayout()
-            Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = Host.ItemControls("TGWarehousesPlacesItems")
+            Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = Host.Control("TGWarehousesPlacesItems")
 
             ' Lines can be added or removed only while the document is in Editing; any other
             ' status makes the grid read-only.
@@ -343,7 +343,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
                 DBS.AddBeginTransaction()
                 DBS.AddCommitAllTransactionsOnExecute()
 
-                Dim WarehousesPlacesItemsSelected() As Long = CType(Host.ItemControls("TGWarehousesPlacesItems"), OblaTec.BW2Browser.Controls.TreeGrid).GetSelectedIDs
+                Dim WarehousesPlacesItemsSelected() As Long = CType(Host.Control("TGWarehousesPlacesItems"), OblaTec.BW2Browser.Controls.TreeGrid).GetSelectedIDs
                 Dim WarehousePlaceEmpty As Long = Portal.GetItemIDbyGUID("a5ae5899-5495-4934-9618-51565742b1b8")
 
                 For RowIndex As Integer = 0 To WarehousesPlacesItemsSelected.GetUpperBound(0)

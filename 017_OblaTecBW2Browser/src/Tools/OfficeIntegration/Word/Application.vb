@@ -67,6 +67,28 @@ Namespace Tools.OfficeIntegration.Word
         End Sub
 
         ''' <summary>
+        ''' A new document in this Word instance, made from the template.
+        ''' </summary>
+        Public Function AddDocument(ByVal Template As String) As Document
+            Return New Document(Me, Template)
+        End Function
+
+        ''' <summary>
+        ''' The file opened or created in this Word instance as the access method says.
+        ''' </summary>
+        Public Function AddDocument(ByVal File As String, ByVal Access As AccessMethod) As Document
+            Return New Document(Me, File, Access)
+        End Function
+
+        ''' <summary>
+        ''' Quits Word without saving and drops the COM reference.
+        ''' </summary>
+        Public Sub Close()
+            Dispose()
+            Release()
+        End Sub
+
+        ''' <summary>
         ''' Quits Word without saving; Release then drops the COM reference.
         ''' </summary>
         Friend Sub Dispose()
