@@ -206,8 +206,8 @@ Public Class AccountRelatedBase
 
     Protected Overridable Sub AddSalutationProperties()
 
-        Properties.Add(GetPersonnelLetterSalutationPropertyName(SalutationType.Letter), BusinessProperty.BusinessPropertyDataTypeEnum.dtString, True, PropertyInfo.ContentType.None, 0).MustNotSave = False
-        Properties.Add(GetPersonnelLetterSalutationPropertyName(SalutationType.Email), BusinessProperty.BusinessPropertyDataTypeEnum.dtString, True, PropertyInfo.ContentType.None, 0).MustNotSave = False
+        Properties.Add(GetPersonnelLetterSalutationPropertyName(SalutationType.Letter), BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).MustNotSave = False
+        Properties.Add(GetPersonnelLetterSalutationPropertyName(SalutationType.Email), BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).MustNotSave = False
 
     End Sub
 
@@ -428,7 +428,7 @@ Public Class AccountRelatedBase
                     PersonnelSalutation.Properties("PersonnelSalutation_Personnel_ID").Value = Portal.User.ID
                     PersonnelSalutation.Properties("PersonnelSalutation_Item_ID").Value = ID
                 Else
-                    PersonnelSalutation = OpenItem(PersonnelSalutationID, BusinessItem.OpenStyle.OpenDynamic, Nothing)
+                    PersonnelSalutation = OpenItem(PersonnelSalutationID, BusinessItem.OpenStyle.Normal, Nothing)
                 End If
 
             End If
@@ -475,7 +475,7 @@ Public Class AccountRelatedBase
 
     End Function
 
-    <CallableAction(BusinessObjects.CallableActionMode.StartNewThread)>
+    <CallableAction(BusinessObjects.CallableActionMode.None)>
     Public Sub ShowAddress()
 
         Dim googleMapsHttpQueryService As New GoogleMapsHttpQueryService(Portal)
@@ -655,7 +655,7 @@ Public Class AccountRelatedBase
 
     End Function
 
-    <CallableAction(CallableActionMode.StartNewThread Or CallableActionMode.ShowWaitCursor)>
+    <CallableAction(CallableActionMode.None Or CallableActionMode.SharedAction)>
     Public Shared Sub SaveAsVcf(aci As ActionCallerInfo)
 
         Try
@@ -683,7 +683,7 @@ Public Class AccountRelatedBase
 
     End Sub
 
-    <CallableAction(CallableActionMode.StartNewThread Or CallableActionMode.ShowWaitCursor)>
+    <CallableAction(CallableActionMode.None Or CallableActionMode.SharedAction)>
     Public Shared Sub SendVcfAsAttachment(aci As ActionCallerInfo)
 
         Try

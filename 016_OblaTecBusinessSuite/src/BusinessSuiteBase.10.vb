@@ -173,11 +173,11 @@ Partial Public Class BusinessSuiteBase
                         Dim lDocument_ProjectAccount As BusinessItem = Nothing
                         Dim lCampaignTargetPersonnel As BusinessItem = Nothing
                         Try
-                            lDocument_ProjectAccount = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(lDocument_ProjectAccountID, BusinessItem.OpenStyle.DefaultOnError)
+                            lDocument_ProjectAccount = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(lDocument_ProjectAccountID, BusinessItem.OpenStyle.Normal)
                             If lDocument_ProjectAccount IsNot Nothing Then
                                 Dim lCampaignTargetPersonnelID As Long = CLng(lDocument_ProjectAccount.Properties("CampaignTarget_Personnel_ID").Value)
                                 If lCampaignTargetPersonnelID <> 0 Then
-                                    lCampaignTargetPersonnel = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(lCampaignTargetPersonnelID, BusinessItem.OpenStyle.DefaultOnError)
+                                    lCampaignTargetPersonnel = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(lCampaignTargetPersonnelID, BusinessItem.OpenStyle.Normal)
                                     If TypeOf lCampaignTargetPersonnel Is BusinessSuiteBase Then
                                         Dim lout As String = CType(lCampaignTargetPersonnel, BusinessSuiteBase).GetMailingAddress()
                                         lout = Replace(lout, vbCrLf, vbVerticalTab) ' Replace CrLf by VerticalTab
@@ -298,7 +298,7 @@ Partial Public Class BusinessSuiteBase
                 ' All related items are opened in one call. Entries that could not be opened
                 ' are Nothing and are skipped.
                 Dim lids() As Long = GetDocumentRelatedItemIDs(di, ldids_TableNames)
-                Dim lbis() As BusinessItem = di.BItem.Portal.OpenItems(lids, ldids_TableNames, BusinessItem.OpenStyle.DefaultOnError, Nothing, Nothing)
+                Dim lbis() As BusinessItem = di.BItem.Portal.OpenItems(lids, ldids_TableNames, BusinessItem.OpenStyle.Normal, Nothing, Nothing)
                 Try
                     For i As Int32 = 0 To lbis.GetUpperBound(0)
                         Dim lbi As BusinessItem = lbis(i)
@@ -508,7 +508,7 @@ Partial Public Class BusinessSuiteBase
         End If
     End Sub
 
-    <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Normal)> _
+    <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)> _
     Public Overridable Sub MoveRelationsTo()
         ' Browses items of the same business object, with no start value and no restriction.
         MoveRelationsTo(Me.BusinessObject.GUID, 0, "", "")

@@ -199,7 +199,7 @@ Partial Public Class BusinessSuiteBase
                 End If
                 If MsgBox(prompt, title,
                           MessageBoxStyle.Question,
-                          MessageBoxButtonStyle.CancelDefault,
+                          MessageBoxButtonStyle.OkCancel_DefaultCancel,
                           Nothing, "Cancel;" + DeleteAllKey) = MessageBoxButton.Ok Then
                     Application.Hourglass()
                     Try
@@ -260,7 +260,7 @@ Partial Public Class BusinessSuiteBase
                         Exit Sub
                     Catch ex As System.Exception
                         MsgBox(ex.Message, "Prime", MessageBoxStyle.Exclamation,
-                               MessageBoxButtonStyle.Ok,
+                               MessageBoxButtonStyle.OKOnly,
                                Nothing,
                                "")
                         Exit Sub
@@ -282,7 +282,7 @@ Partial Public Class BusinessSuiteBase
 
                 ' Relations are added only when the dialog returned None and at least one item was
                 ' picked.
-                If result = MessageBoxButton.None AndAlso vals.Length > 0 Then
+                If result = MessageBoxButton.Cancel AndAlso vals.Length > 0 Then
                     ' Items that are already related are read up front so they are not linked a
                     ' second time.
                     Dim chk As Table = GetTable("SELECT ItemAdditionalRelation_Related_Item_ID FROM terpItemsAdditionalRelations WHERE ItemAdditionalRelation_Item_ID=" & ID)

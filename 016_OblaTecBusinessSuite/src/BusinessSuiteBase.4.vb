@@ -198,7 +198,7 @@ Partial Public Class BusinessSuiteBase
                             Else
                                 Dim doc As BusinessItem = Nothing
                                 Try
-                                    doc = Me.OpenItem(documentId, documentBoid, BusinessItem.OpenStyle.Visible)
+                                    doc = Me.OpenItem(documentId, documentBoid, BusinessItem.OpenStyle.Normal)
                                     Try
                                         doc.InvokeDefaultAction()
                                         'fix doppelte documente 'quickfix
@@ -249,7 +249,7 @@ Partial Public Class BusinessSuiteBase
                                 If documentDataProvider IsNot Nothing Then
                                     documentDataProvider.ShowForm()
                                 Else
-                                    Dim documentItem As BusinessItem = grid.OpenItem(documentId, documentBoid, BusinessItem.OpenStyle.Visible)
+                                    Dim documentItem As BusinessItem = grid.OpenItem(documentId, documentBoid, BusinessItem.OpenStyle.Normal)
                                     Try
                                         ' Documents opened from an item in the recycle bin are
                                         ' shown read-only.
@@ -326,7 +326,7 @@ Partial Public Class BusinessSuiteBase
                     End If
                     keys("DocumentLinkCount") = countLink
                     keys("AttachmentCount") = count
-                    If Me.MsgBox(textkey, titleKey, MessageBoxStyle.Prompt, MessageBoxButtonStyle.YesNo, keys) = MessageBoxButton.Yes Then
+                    If Me.MsgBox(textkey, titleKey, MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, keys) = MessageBoxButton.Yes Then
                         With sender
                             ' The deletion needs the DocumentLink_ID column. Without it a
                             ' confirmed prompt deletes nothing.
@@ -363,7 +363,7 @@ Partial Public Class BusinessSuiteBase
                                 ' The server event is added to the same script only when this item
                                 ' has an ID, so it is sent together with the deletions.
                                 If Me.ID <> 0 Then
-                                    PostServerEvent(ws, ServerEventEnum.Deleted, Portal.User.ID, Long.MaxValue, "")
+                                    PostServerEvent(ws, ServerEventEnum.DeleteEvent, Portal.User.ID, Long.MaxValue, "")
                                 End If
 
                                 ws.Execute()
@@ -432,7 +432,7 @@ Partial Public Class BusinessSuiteBase
                         Me.OnDataException(ex, False)
                         Return
                     Catch ex As Exception
-                        Me.MsgBox(Me.GetCaptionByKey("BW2CouldNotSaveItem") & vbCrLf & ex.Message, "Prime", MessageBoxStyle.Cancel, MessageBoxButtonStyle.OK, Nothing, "Cancel")
+                        Me.MsgBox(Me.GetCaptionByKey("BW2CouldNotSaveItem") & vbCrLf & ex.Message, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "Cancel")
                         Return
                     End Try
                 End If
@@ -532,7 +532,7 @@ Partial Public Class BusinessSuiteBase
                     Dim link As BusinessItem = Nothing
 
                     Try
-                        link = Me.OpenItem(linkID, BusinessItem.OpenStyle.Visible, Nothing)
+                        link = Me.OpenItem(linkID, BusinessItem.OpenStyle.Normal, Nothing)
 
                         ' Set the link role
                         link.Properties("DocumentLink_Role_Dimension_ID").Value = roleId

@@ -86,7 +86,7 @@ Partial Public Class BusinessSuiteBase
         End If
     End Sub
 
-    <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.CaptionAndPicture)>
+    <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub ArchiveAttachments()
         ' An unsaved item (ID 0) cannot have document links.
         If Me.ID = 0 Then Return
@@ -253,7 +253,7 @@ Partial Public Class BusinessSuiteBase
                 ' write check. A result of 0 means the item's own row was filtered out by that
                 ' security template.
                 Dim sqlresults As Object() = Me.Portal.GetSQLValues(New String() {sqlread, sqlwrite})
-                If Me.m_OpenStyle = BusinessItem.OpenStyle.ReadOnly Then
+                If Me.m_OpenStyle = BusinessItem.OpenStyle.OpenReadOnly Then
                     'Check if read permission is OK.
                     'The object can be opened in read only mode if we have write access but in this case must show the current version but not the predecessor.
                     If CLng(sqlresults(0)) = 0 Then
@@ -273,7 +273,7 @@ Partial Public Class BusinessSuiteBase
                             Throw New OblaTec.BW2Global.BW2SecurityException("No read permission")
                         Else
                             Me.Portal.Trace.Log("No write permission. Open business object in read only mode.", Me)
-                            Me.m_OpenStyle = BusinessItem.OpenStyle.ReadOnly
+                            Me.m_OpenStyle = BusinessItem.OpenStyle.OpenReadOnly
                             Me.ReadOnly = True
                         End If
                     End If

@@ -493,7 +493,7 @@ WHERE ProjectAccount_Account_ID = {2}))", "--SqlIdPlaceholder--", "--SqlIdPlaceh
         End If
     End Sub
 
-    <CallableAction(CallableActionMode.ConfirmModeNever Or CallableActionMode.AllowMultipleTargetObjects)> _
+    <CallableAction(CallableActionMode.None Or CallableActionMode.SharedAction)> _
     Public Shared Sub AddToFavorites(ByVal aci As ActionCallerInfo)
         ContainerFactory.GetItem(Of Nortavex.Business.Common.FavoriteItems.IFavoriteItemsService)(Nothing).AddToFavorites(aci.RelatedItemIDRange, aci.RelatedItemBOIDRange)
         Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = TryCast(aci.CallingObject, OblaTec.BW2Browser.Controls.TreeGrid)
@@ -501,7 +501,7 @@ WHERE ProjectAccount_Account_ID = {2}))", "--SqlIdPlaceholder--", "--SqlIdPlaceh
         If tg IsNot Nothing Then tg.RefreshData()
     End Sub
 
-    <CallableAction(CallableActionMode.ConfirmModeNever Or CallableActionMode.AllowMultipleTargetObjects)> _
+    <CallableAction(CallableActionMode.None Or CallableActionMode.SharedAction)> _
     Public Shared Sub RemoveFromFavorites(ByVal aci As ActionCallerInfo)
         ContainerFactory.GetItem(Of Nortavex.Business.Common.FavoriteItems.IFavoriteItemsService)(Nothing).RemoveFromFavorites(aci.RelatedItemIDRange, aci.RelatedItemBOIDRange)
         Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = TryCast(aci.CallingObject, OblaTec.BW2Browser.Controls.TreeGrid)
@@ -509,7 +509,7 @@ WHERE ProjectAccount_Account_ID = {2}))", "--SqlIdPlaceholder--", "--SqlIdPlaceh
     End Sub
 
     'Marks the captions of this item for translation
-    <CallableAction(CallableActionMode.ConfirmModeNever)> _
+    <CallableAction(CallableActionMode.None)> _
     Public Overridable Sub MarkForTranslation()
         ' Only _01 is checked, so _02 to _05 must exist whenever _01 does, or the later lines
         ' throw.
@@ -525,7 +525,7 @@ WHERE ProjectAccount_Account_ID = {2}))", "--SqlIdPlaceholder--", "--SqlIdPlaceh
     ''' <summary>
     ''' Show the wizard to create a new document for the current object, set to the appendix tab
     ''' </summary>
-    <CallableAction(CallableActionMode.AllowAlreadyExisting Or CallableActionMode.ConfirmModeNever Or CallableActionMode.ShowInContextMenu)> _
+    <CallableAction(CallableActionMode.None Or CallableActionMode.None Or CallableActionMode.None)> _
     Public Overridable Sub ShowDocumentWizard()
         ' The base mode is CreateDocumentLinkOnly, so the base class pre-fills related fields.
         ' Only subclasses returning CopyAttachedDocument get the attachment path.

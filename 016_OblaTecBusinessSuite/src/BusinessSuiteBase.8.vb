@@ -100,8 +100,8 @@ Partial Public Class BusinessSuiteBase
 	Private Sub AddItemAssignmentEventDetails(ByVal se As PostServerEventStructure)
 	    ' Only create and change events are handled. Creations made by the service user are
 	    ' ignored.
-	    If se.EventType <> BW2Global.ServerEventEnum.OnCreate AndAlso se.EventType <> BW2Global.ServerEventEnum.OnChange Then Return
-	    If se.EventType = BW2Global.ServerEventEnum.OnCreate AndAlso Portal.User.IsServiceUser = True Then Return
+	    If se.EventType <> BW2Global.ServerEventEnum.CreateEvent AndAlso se.EventType <> BW2Global.ServerEventEnum.UpdateEvent Then Return
+	    If se.EventType = BW2Global.ServerEventEnum.CreateEvent AndAlso Portal.User.IsServiceUser = True Then Return
 
 	    Dim itemAssignmentEntryProvider As IItemAssignmentEntryProvider = ContainerFactory.GetItem(Of IItemAssignmentEntryProvider)()
 	    If Not itemAssignmentEntryProvider.BusinessObjectAllowsAssignmentEvents(BusinessObject.ID) Then Return
@@ -218,7 +218,7 @@ Partial Public Class BusinessSuiteBase
 	Private Sub AddItemStatusUpdateEventDetails(ByVal se As PostServerEventStructure)
 	    ' Only changes are reported, and a change that moves the item to the recycle bin is not
 	    ' reported.
-	    If se.EventType <> BW2Global.ServerEventEnum.OnChange OrElse IsDeletedToRecycleBin() Then Return
+	    If se.EventType <> BW2Global.ServerEventEnum.UpdateEvent OrElse IsDeletedToRecycleBin() Then Return
 	    Dim itemSubscriptionBuilder As IItemSubscriptionBuilder = ContainerFactory.GetItem(Of IItemSubscriptionBuilderProvider)().GetItemSubscriptionBuilder(BusinessObject.ID)
 
 	    If IsNothing(itemSubscriptionBuilder) Then Return
@@ -234,7 +234,7 @@ Partial Public Class BusinessSuiteBase
 	        se.DataDictionary("ItemStatusUpdated") = "1"
 	        Dim p As BusinessProperty = Properties(notifyOnChangePropertyName)
 	        Dim newpropValue As String = p.ValueAsString
-	        If p.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.DBDatetime Then
+	        If p.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tDate Then
 	            ' Datetimes are converted with the same call for new and old values, so both are
 	            ' in server time.
 	            newpropValue = Portal.TimeZoneConversion.ToServerTime(p.Name, p.ValueAsDateTime).ToString()
@@ -243,7 +243,7 @@ Partial Public Class BusinessSuiteBase
 	            newpropValue = String.Empty
 	        End If
 	        Dim oldPropValue As String = p.OriginalValue
-	        If p.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.DBDatetime Then
+	        If p.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tDate Then
 	            ' Convert.ToDateTime turns a null original value into DateTime.MinValue, so the
 	            ' null check below does not apply to datetimes.
 	            oldPropValue = Portal.TimeZoneConversion.ToServerTime(p.Name, Convert.ToDateTime(p.OriginalValue)).ToString()
@@ -272,11 +272,11 @@ Partial Public Class BusinessSuiteBase
 	    Dim BusinessLinksAction As OblaTec.BW2Browser.Tools.MenuItem = SharedActions.MenuItem.FindMenuItem("businessitemlinks")
 	    If BusinessLinksAction Is Nothing Then
 	        SharedActions.MenuItem.AddSeparator()
-	        SharedActions.AddSharedActionToMenu(SharedActions.MenuItem, "CopyObjectLinkToEmail", "CopyObjectLinkToEmail", "GenLinkSend", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.None, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.Always)
-	        SharedActions.AddSharedActionToMenu(SharedActions.MenuItem, "CopyObjectLinkToClipboard", "CopyObjectLinkToClipboard", "hyperlink", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.None, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.Always)
+	        SharedActions.AddSharedActionToMenu(SharedActions.MenuItem, "CopyObjectLinkToEmail", "CopyObjectLinkToEmail", "GenLinkSend", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.No, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.All)
+	        SharedActions.AddSharedActionToMenu(SharedActions.MenuItem, "CopyObjectLinkToClipboard", "CopyObjectLinkToClipboard", "hyperlink", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.No, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.All)
 	    Else
-	        SharedActions.AddSharedActionToMenu(BusinessLinksAction, "CopyObjectLinkToEmail", "CopyObjectLinkToEmail", "GenLinkSend", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.None, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.Always)
-	        SharedActions.AddSharedActionToMenu(BusinessLinksAction, "CopyObjectLinkToClipboard", "CopyObjectLinkToClipboard", "hyperlink", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.None, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.Always)
+	        SharedActions.AddSharedActionToMenu(BusinessLinksAction, "CopyObjectLinkToEmail", "CopyObjectLinkToEmail", "GenLinkSend", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.No, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.All)
+	        SharedActions.AddSharedActionToMenu(BusinessLinksAction, "CopyObjectLinkToClipboard", "CopyObjectLinkToClipboard", "hyperlink", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.No, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.All)
 	    End If
 	End Sub
 
@@ -563,7 +563,7 @@ Partial Public Class BusinessSuiteBase
 
 	    BlockID = Browse(BlockBrowseGUID, 0, "", "", BrowseCaption)
 	    ' Any result other than Continue is treated as cancel.
-	    If BrowseCaption <> BW2Browser.Forms.MessageBoxButton.Continue Then Exit Sub
+	    If BrowseCaption <> BW2Browser.Forms.MessageBoxButton.Yes Then Exit Sub
 
 	    If IsDescription Then
 	        TableName = "Description"
@@ -580,7 +580,7 @@ Partial Public Class BusinessSuiteBase
 	        With TB.Columns.Column(ColIdx)
 	            ' Only rich text columns whose name contains "_Caption" or "_Description" are
 	            ' copied, so ID and other columns are left alone.
-	            If InStr(.Name, "_" & TableName) > 0 AndAlso .DataType = OblaTec.BW2Global.DataTypeEnum.RichText Then
+	            If InStr(.Name, "_" & TableName) > 0 AndAlso .DataType = OblaTec.BW2Global.DataTypeEnum.tString Then
 	                ' The column's table prefix is swapped for the caller's prefix, matching
 	                ' case-insensitively. Example: "Caption_Caption01" with PropPrefix
 	                ' "Caption2_Caption" becomes "Caption2_Caption01", and

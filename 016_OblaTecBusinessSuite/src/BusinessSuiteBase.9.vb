@@ -20,10 +20,10 @@ Partial Public Class BusinessSuiteBase
         Dim menu As Tools.MenuItem = SharedActions.MenuItem.FindMenuItem("TemplatesMenu")
         ' Without a TemplatesMenu no actions are added.
         If menu IsNot Nothing Then
-            SharedActions.AddActionToMenu(menu, "document:documentwizard", "CreateDocument", "documentwizard", "", Nothing, ActionInfo.ActionShowInToolbar.None, ActionInfo.ControlActionAvailability.Always)
-            SharedActions.AddActionToMenu(menu, "document:attachfiles", "Document_Attachment", "Document_Attachment", "", Nothing, ActionInfo.ActionShowInToolbar.None, ActionInfo.ControlActionAvailability.Always)
-            SharedActions.AddActionToMenu(menu, "document:attachdocumentlinks", "Document_Link", "Document_Link", "", Nothing, ActionInfo.ActionShowInToolbar.None, ActionInfo.ControlActionAvailability.Always)
-            SharedActions.AddActionToMenu(menu, "document:attachscans", "BusinessObject_e0dc9b8e-5983-42b7-ab5d-8fa802c549b7", "ClbScannedDocuments", "", Nothing, ActionInfo.ActionShowInToolbar.None, ActionInfo.ControlActionAvailability.Always)
+            SharedActions.AddActionToMenu(menu, "document:documentwizard", "CreateDocument", "documentwizard", "", Nothing, ActionInfo.ActionShowInToolbar.No, ActionInfo.ControlActionAvailability.All)
+            SharedActions.AddActionToMenu(menu, "document:attachfiles", "Document_Attachment", "Document_Attachment", "", Nothing, ActionInfo.ActionShowInToolbar.No, ActionInfo.ControlActionAvailability.All)
+            SharedActions.AddActionToMenu(menu, "document:attachdocumentlinks", "Document_Link", "Document_Link", "", Nothing, ActionInfo.ActionShowInToolbar.No, ActionInfo.ControlActionAvailability.All)
+            SharedActions.AddActionToMenu(menu, "document:attachscans", "BusinessObject_e0dc9b8e-5983-42b7-ab5d-8fa802c549b7", "ClbScannedDocuments", "", Nothing, ActionInfo.ActionShowInToolbar.No, ActionInfo.ControlActionAvailability.All)
         End If
     End Sub
 
@@ -87,8 +87,8 @@ Partial Public Class BusinessSuiteBase
                 ' The last column's name prefixes both list fields, so a statement should end
                 ' with a column that names its list.
                 Dim TableName As String = Table.Columns.Column(Table.Columns.Count - 1).Name
-                Dim VertColName As String = AddDocumentInfoColumn(di, TableName & "_Vertical", DataTypeEnum.Memo).Name
-                Dim HoriColName As String = AddDocumentInfoColumn(di, TableName & "_Horizontal", DataTypeEnum.Memo).Name
+                Dim VertColName As String = AddDocumentInfoColumn(di, TableName & "_Vertical", DataTypeEnum.tString).Name
+                Dim HoriColName As String = AddDocumentInfoColumn(di, TableName & "_Horizontal", DataTypeEnum.tString).Name
                 Dim VertString As String = ""
                 Dim HoriString As String = ""
                 If Table.RowCount > 0 Then
@@ -97,9 +97,9 @@ Partial Public Class BusinessSuiteBase
                         If ColumnName.EndsWith("_ID") Then
                             Dim MediumName As String = TableName & "_Medium"
                             If Table.Columns.Exists(MediumName) Then
-                                Table.Columns.RefreshRelated(MediumName, ColumnName, Table.Columns.Column(MediumName).Index, "Medium", ColumnName, di.BItem.Portal, "", DataTypeEnum.Memo)
+                                Table.Columns.RefreshRelated(MediumName, ColumnName, Table.Columns.Column(MediumName).Index, "Medium", ColumnName, di.BItem.Portal, "", DataTypeEnum.tString)
                             Else
-                                Table.Columns.AddRelated(MediumName, ColumnName, "Medium", ColumnName, di.BItem.Portal, "", DataTypeEnum.Memo)
+                                Table.Columns.AddRelated(MediumName, ColumnName, "Medium", ColumnName, di.BItem.Portal, "", DataTypeEnum.tString)
                             End If
                         End If
                     Next
@@ -112,7 +112,7 @@ Partial Public Class BusinessSuiteBase
                         Dim RowStringHori As String = ""
                         For ci As Integer = 0 To Table.Columns.Count - 1 Step 1
                             Dim Col As Column = Table.Columns.Column(ci)
-                            If Col.DataType = DataTypeEnum.Memo Then
+                            If Col.DataType = DataTypeEnum.tString Then
                                 Dim Value As String = Table.GetValue(ri, ci)
                                 If Value <> "" Then
                                     If RowStringVert <> "" Then
@@ -209,7 +209,7 @@ Partial Public Class BusinessSuiteBase
             FillListTables(di, XMLDef)
         Catch ex As System.Exception
             di.BItem.Portal.Trace.Log(ex, di.BItem)
-            di.BItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OK, Nothing, "")
+            di.BItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
         End Try
     End Sub
 
@@ -245,9 +245,9 @@ Partial Public Class BusinessSuiteBase
                 For Each Format As String In {"Short", "Medium", "Long"}
                     Dim RelatedTextColumn As String = "_" & Format
                     If Table.Columns.Exists(RelatedTextColumn) = True Then
-                        Table.Columns.RefreshRelated(RelatedTextColumn, ColName, Table.Columns.Column(RelatedTextColumn).Index, Format, ColName, di.BItem.Portal, "", DataTypeEnum.Memo)
+                        Table.Columns.RefreshRelated(RelatedTextColumn, ColName, Table.Columns.Column(RelatedTextColumn).Index, Format, ColName, di.BItem.Portal, "", DataTypeEnum.tString)
                     Else
-                        Table.Columns.AddRelated(RelatedTextColumn, ColName, Format, ColName, di.BItem.Portal, "", DataTypeEnum.Memo)
+                        Table.Columns.AddRelated(RelatedTextColumn, ColName, Format, ColName, di.BItem.Portal, "", DataTypeEnum.tString)
                     End If
                 Next
             End If
@@ -281,17 +281,17 @@ Partial Public Class BusinessSuiteBase
         Next
     End Sub
 
-    Private Shared Sub AddDocumentInfoField(ByVal di As DocumentInfo, ByVal Name As String, ByVal Value As Object, Optional ByVal DataType As BusinessProperty.BusinessPropertyDataTypeEnum = BusinessProperty.BusinessPropertyDataTypeEnum.TextBox)
+    Private Shared Sub AddDocumentInfoField(ByVal di As DocumentInfo, ByVal Name As String, ByVal Value As Object, Optional ByVal DataType As BusinessProperty.BusinessPropertyDataTypeEnum = BusinessProperty.BusinessPropertyDataTypeEnum.tString)
         ' Values go only to rows that already exist. With no rows the column is added but
         ' stays empty. An existing column keeps its data type.
         If di.Table Is Nothing Then
             Exit Sub
         End If
         If Not di.Table.Columns.Exists(Name) Then
-            If DataType = BusinessProperty.BusinessPropertyDataTypeEnum.CheckBox Then
-                di.Table.Columns.Add(Name, DataTypeEnum.Boolean)
+            If DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean Then
+                di.Table.Columns.Add(Name, DataTypeEnum.tBoolean)
             Else
-                di.Table.Columns.Add(Name, DataTypeEnum.Memo)
+                di.Table.Columns.Add(Name, DataTypeEnum.tString)
             End If
         End If
         For i As Integer = 0 To di.Table.RowCount - 1 Step 1
@@ -316,13 +316,13 @@ Partial Public Class BusinessSuiteBase
             Dim MediumColName As String = bp.Name & "_Medium"
             Dim LongColName As String = bp.Name & "_Long"
             If Not di.Table.Columns.Exists(ShortColName) Then
-                di.Table.Columns.Add(ShortColName, DataTypeEnum.Memo)
+                di.Table.Columns.Add(ShortColName, DataTypeEnum.tString)
             End If
             If Not di.Table.Columns.Exists(MediumColName) Then
-                di.Table.Columns.Add(MediumColName, DataTypeEnum.Memo)
+                di.Table.Columns.Add(MediumColName, DataTypeEnum.tString)
             End If
             If Not di.Table.Columns.Exists(LongColName) Then
-                di.Table.Columns.Add(LongColName, DataTypeEnum.Memo)
+                di.Table.Columns.Add(LongColName, DataTypeEnum.tString)
             End If
             For i As Integer = 0 To di.Table.RowCount - 1 Step 1
                 If Item_ID = 0 Then
@@ -338,9 +338,9 @@ Partial Public Class BusinessSuiteBase
         Else
             ' BrowseButton and Translation properties without a BrowseGUID add their field
             ' with no value.
-            If (bp.DataType <> BusinessProperty.BusinessPropertyDataTypeEnum.BrowseButton) AndAlso (bp.DataType <> BusinessProperty.BusinessPropertyDataTypeEnum.Translation) Then
+            If (bp.DataType <> BusinessProperty.BusinessPropertyDataTypeEnum.tID) AndAlso (bp.DataType <> BusinessProperty.BusinessPropertyDataTypeEnum.tString) Then
                 ' Check boxes keep their raw value so the field becomes a Boolean column.
-                If bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.CheckBox Then
+                If bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean Then
                     Value = bp.Value
                 Else
                     Value = bp.DisplayValue("", "")

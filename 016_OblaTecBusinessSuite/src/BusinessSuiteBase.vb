@@ -40,7 +40,7 @@ Partial Public Class BusinessSuiteBase
                Dim ProdP As String = PVP.Name.Replace("ProductVariant_ID", "Product_ID")
                If (Properties.Exists(ProdP)) Then
                    Po = Properties.Item(ProdP)
-                   Dim PvR As BusinessProperty = Properties.Add("RuntimePV_" & PVP.Name, PVP.DataType, True, PropertyInfo.ContentType.Text, 0)
+                   Dim PvR As BusinessProperty = Properties.Add("RuntimePV_" & PVP.Name, PVP.DataType, True, PropertyInfo.ContentType.ctNormal, 0)
                    PvR.BrowseGUID = "0490015d-86a2-4c5a-9d60-f784e0a560e8"
                    ' Restricts the browse to variants of the chosen product, or to all variants
                    ' while the product is 0.
@@ -73,16 +73,16 @@ Partial Public Class BusinessSuiteBase
 
            ' Add Foreknowledge properties if necessary
            If Properties.Exists("Caption_ID") Then
-               Properties.Add("Runtime_CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Text, 0)
+               Properties.Add("Runtime_CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
            End If
            If Properties.Exists("Caption2_ID") Then
-               Properties.Add("Runtime_Caption2Key", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Text, 0)
+               Properties.Add("Runtime_Caption2Key", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
            End If
            If Properties.Exists("Description_ID") Then
-               Properties.Add("Runtime_DescriptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Text, 0)
+               Properties.Add("Runtime_DescriptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
            End If
            If Properties.Exists("Description2_ID") Then
-               Properties.Add("Runtime_Description2Key", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Text, 0)
+               Properties.Add("Runtime_Description2Key", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
            End If
 
            ' Only new records (ID 0) default to active, so saved values are never overwritten.
@@ -129,7 +129,7 @@ Partial Public Class BusinessSuiteBase
                If Not Properties.Exists(saltPropertyName) Then Continue For
 
                Dim pssd = "Runtime_" & Replace(passwordProperty.Name, "_PasswordEncrypted", "_Password")
-               Dim passwordProp = Properties.Add(pssd, BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Text, passwordProperty.MaxLength)
+               Dim passwordProp = Properties.Add(pssd, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, passwordProperty.MaxLength)
                ' Saved records never load the encrypted value into the runtime field. They get a
                ' fixed line-break value instead, and new records start empty.
                If Me.ID <> 0 Then passwordProp.Value = vbCrLf & vbCrLf & vbCrLf

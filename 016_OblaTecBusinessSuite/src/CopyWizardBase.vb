@@ -16,11 +16,11 @@ Public MustInherit Class CopyWizardBase
     MyBase.OnCreate()
 
     'create the input runtime properties
-    MyBase.Properties.Add("Runtime_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True, PropertyInfo.ContentType.None, 0).BrowseGUID = "a91394fa-4495-4c0a-9f1b-fbd334ddeefe"
-    MyBase.Properties.Add("Runtime_Item_BOID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True, PropertyInfo.ContentType.None, 0)
+    MyBase.Properties.Add("Runtime_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = "a91394fa-4495-4c0a-9f1b-fbd334ddeefe"
+    MyBase.Properties.Add("Runtime_Item_BOID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
     ' RequiresValue makes the new code mandatory. CopyItem writes it into the copy's code
     ' property.
-    MyBase.Properties.Add("Runtime_Item_Code", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0).RequiresValue = True
+    MyBase.Properties.Add("Runtime_Item_Code", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
 
   End Sub
 
@@ -80,7 +80,7 @@ Public MustInherit Class CopyWizardBase
 
         Dim itemid As Long = CLng(MyBase.Properties("Runtime_Item_ID").Value)
 
-        Dim BusinessItem As BusinessItem = MyBase.OpenItem(itemid, CLng(MyBase.Properties("Runtime_Item_BOID").Value), BusinessItem.OpenStyle.ReadOnly)
+        Dim BusinessItem As BusinessItem = MyBase.OpenItem(itemid, CLng(MyBase.Properties("Runtime_Item_BOID").Value), BusinessItem.OpenStyle.OpenReadOnly)
 
         'open temp object
         Dim TempITEM As BusinessItem = MyBase.CreateItem(CLng(MyBase.Properties("Runtime_Item_BOID").Value), Nothing, True)
@@ -286,7 +286,7 @@ Public MustInherit Class CopyWizardBase
             If securityGroupValue Then
 
               Try
-                TempITEM = OpenItem(bo, CLng(MyBase.Properties("Runtime_Item_BOID").Value), BusinessItem.OpenStyle.NormalOpen)
+                TempITEM = OpenItem(bo, CLng(MyBase.Properties("Runtime_Item_BOID").Value), BusinessItem.OpenStyle.Normal)
                 TempITEM.Properties(SecurityPropName).Value = securityGroupValue
                 TempITEM.Save()
               Finally

@@ -16,7 +16,7 @@ Public Class Customizing
 
   Protected Overrides Sub OnCreate()
     m_app = Application
-    MyBase.Properties.Add("Runtime_Folder_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True, PropertyInfo.ContentType.None, 0)
+    MyBase.Properties.Add("Runtime_Folder_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 
   End Sub
 
@@ -73,7 +73,7 @@ Public Class Customizing
   Private Sub CheckSecurity(ByVal innertable As OblaTec.BW2Browser.Tools.Table)
 
     If innertable.Columns.Exists("RunTimeHide") = False Then
-      innertable.Columns.Add("RunTimeHide", OblaTec.BW2Global.DataTypeEnum.Boolean)
+      innertable.Columns.Add("RunTimeHide", OblaTec.BW2Global.DataTypeEnum.tBoolean)
     End If
 
     ' To keep track of hidden folders

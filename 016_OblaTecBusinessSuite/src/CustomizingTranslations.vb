@@ -36,7 +36,7 @@ Public Class CustomizingTranslations
 
         'temporary, while translation ID is before name
         resultTable.Columns.Delete(resultTable.Columns.Column("Translation_ID"))
-        resultTable.Columns.Add("Translation_ID", DataTypeEnum.Long)
+        resultTable.Columns.Add("Translation_ID", DataTypeEnum.tLong)
 
         Dim i As Integer
         For i = 0 To specificCustomizingTranslationTable.RowCount - 1
@@ -92,7 +92,7 @@ Public Class CustomizingTranslations
               BusinessItem.Show()
 
             Else
-              BusinessItem = OpenItem(ItemIDs(i), ItemBOIDs(i), BusinessItem.OpenStyle.NormalOpen)
+              BusinessItem = OpenItem(ItemIDs(i), ItemBOIDs(i), BusinessItem.OpenStyle.Normal)
               BusinessItem.Show()
 
             End If

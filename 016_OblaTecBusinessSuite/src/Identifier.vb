@@ -19,7 +19,7 @@ Public Class Identifier
 
 #Region " ImportFolder "
 
-    <CallableAction(CallableActionMode.Client)>
+    <CallableAction(CallableActionMode.Interactive)>
     Public Sub ImportLibraryItem()
 
         Dim oDialog As New FolderBrowserDialog
@@ -76,7 +76,7 @@ Public Class Identifier
     ''' Restores file content for documents already linked under this node, walking only
     ''' subfolders that already have matching nodes.
     ''' </summary>
-    <CallableAction(CallableActionMode.Client)>
+    <CallableAction(CallableActionMode.Interactive)>
     Public Sub RepairFolderImport()
 
         Dim oDialog As New FolderBrowserDialog
@@ -266,7 +266,7 @@ Public Class Identifier
         Dim tbl_Docs As Table = dbs.Portal.GetTableNoCacheUpdate("SELECT Document_Name+Document_Type AS Document_FullName, Document_Size, Document_ID, Document_BOID, DocumentLink_Item_ID, IsLost = CASE WHEN Document_Guid IS NULL OR NOT EXISTS (SELECT * FROM terpDocumentsData WHERE DocumentData_Document_Guid=Document_Guid) THEN 1 ELSE 0 END FROM terpDocuments INNER JOIN terpDocumentsLinks ON DocumentLink_Document_ID=Document_ID WHERE DocumentLink_Item_ID=" & parentID)
         ' A file whose size changed since the import is not matched and is logged as new.
         Dim docIndex As MultiKeyIndex = tbl_Docs.GetMultiKeyIndex(New String() {"Document_FullName", "Document_Size"})
-        tbl_Docs.Columns.Add("Done", DataTypeEnum.Boolean)
+        tbl_Docs.Columns.Add("Done", DataTypeEnum.tBoolean)
 
         For Each s As FileInfo In files
 
@@ -285,7 +285,7 @@ Public Class Identifier
                     Try
                         ' If opening or saving fails, the error is logged and the row stays
                         ' not done, so it is reported again below.
-                        Dim bi As Documents.DocumentBase = dbs.Portal.OpenItem(CLng(tbl_Docs.GetValue(index, "Document_ID")), CLng(tbl_Docs.GetValue(index, "Document_BOID")), BusinessItem.OpenStyle.Hidden)
+                        Dim bi As Documents.DocumentBase = dbs.Portal.OpenItem(CLng(tbl_Docs.GetValue(index, "Document_ID")), CLng(tbl_Docs.GetValue(index, "Document_BOID")), BusinessItem.OpenStyle.Normal)
                         bi.SetDocument(s.FullName)
                         bi.SaveAndCloseToDBScript(dbs, False)
                         tbl_Docs.SetValue(index, "Done", True)

@@ -26,7 +26,7 @@ Public Class IdentifierBase
 		' first save.
 		If ID = 0 Then
 			If Not Properties("Dimension_Parent_Dimension_ID").IsEmpty Then
-				Dim parentItem As BusinessItem = OpenItem(CLng(Properties("Dimension_Parent_Dimension_ID").Value), BusinessItem.OpenStyle.ReadOnly, Nothing)
+				Dim parentItem As BusinessItem = OpenItem(CLng(Properties("Dimension_Parent_Dimension_ID").Value), BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 				If parentItem IsNot Nothing AndAlso parentItem.Properties.Exists("Identifier_BusinessObject_Guid") Then
 					Properties("Identifier_BusinessObject_Guid").ManagedValue = parentItem.Properties("Identifier_BusinessObject_Guid").Value
 				End If
@@ -65,7 +65,7 @@ Public Class IdentifierBase
 			' The parent's type is copied before the type-change check below, so moving under
 			' a parent of another type also rewrites all descendants.
 			If Properties("Dimension_Parent_Dimension_ID").HasChanged AndAlso Not Properties("Dimension_Parent_Dimension_ID").IsEmpty Then
-				Dim parentItem As BusinessItem = OpenItem(CLng(Properties("Dimension_Parent_Dimension_ID").Value), BusinessItem.OpenStyle.ReadOnly, Nothing)
+				Dim parentItem As BusinessItem = OpenItem(CLng(Properties("Dimension_Parent_Dimension_ID").Value), BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 				If parentItem IsNot Nothing AndAlso parentItem.Properties.Exists("Identifier_BusinessObject_Guid") Then
 					Properties("Identifier_BusinessObject_Guid").ManagedValue = parentItem.Properties("Identifier_BusinessObject_Guid").Value
 				End If
@@ -123,7 +123,7 @@ Public Class IdentifierBase
 																						& "WHERE (ItemAdditionalRelation_Item_ID = " & ItemID _
 																						& " OR ItemAdditionalRelation_Related_Item_ID = " & ItemID & ")")) > 0 Then
 			' Any answer other than OK cancels the delete by throwing.
-			If BW2Browser.Forms.MessageBoxButton.OK <> DeleteInfo.Portal.Application.StartItem.MsgBox("AskDeleteUsedIdentifier", "Delete", BW2Browser.Forms.MessageBoxStyle.OK, BW2Browser.Forms.MessageBoxButtonStyle.Show, Nothing, String.Empty) Then
+			If BW2Browser.Forms.MessageBoxButton.OK <> DeleteInfo.Portal.Application.StartItem.MsgBox("AskDeleteUsedIdentifier", "Delete", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, String.Empty) Then
 				Throw New BW2CancelledByUserException("User cancelled", Nothing)
 			End If
 		End If
@@ -160,7 +160,7 @@ Public Class IdentifierBase
 				transactionUpdateChildren.AddSQL(sqlSet & " (" & Join(allChildrenStr.ToArray, ",") & ")")
 
 				For Each childDimensionId As Long In allChildrenDimensions
-					Portal.CurrentInstance.PostServerEvent(transactionUpdateChildren, ServerEventEnum.FN_UPDATE_TBW2ITEMS_SODOCTYPE, childDimensionId, currentItemId, Portal.CurrentInstance.User.ID, Long.MaxValue, "", "")
+					Portal.CurrentInstance.PostServerEvent(transactionUpdateChildren, ServerEventEnum.UpdateEvent, childDimensionId, currentItemId, Portal.CurrentInstance.User.ID, Long.MaxValue, "", "")
 				Next
 
 				transactionUpdateChildren.Execute()
@@ -195,12 +195,12 @@ Public Class IdentifierBase
 		If sharedactions.MenuItem.KeyExists("propertychange") Then
 			Dim parentMenuitem As MenuItem = sharedactions.MenuItem.Item("propertychange")
 
-			Dim pcais() As PropertyChangeActionInfo = {New PropertyChangeActionInfo("Dimension_Active", PropertyChangeActionInfo.ExpansionMode.ExpandOnValue, False)}
+			Dim pcais() As PropertyChangeActionInfo = {New PropertyChangeActionInfo("Dimension_Active", PropertyChangeActionInfo.ExpansionMode.None, False)}
 			sharedactions.AddPropertyChangeActions(parentMenuitem, ItemID, boi, pcais)
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.ReadRecord)> _
+	<CallableAction(CallableActionMode.OpenReadOnly)> _
 	Public Sub CreateExpandedHierarchy()
 		Using transactionCreateExpandedHierarchy As DBScript = Portal.CreateDBScript()
 			transactionCreateExpandedHierarchy.AddBeginTransaction()

@@ -36,17 +36,17 @@ Public Class LiquidityPlaningReportWizard
         ' These property names are string keys that are repeated in LiquidityPlanningData,
         ' LoadUserSettings and SaveUserSettings. Renaming one means changing it in all four
         ' places.
-        Properties.Add("Runtime_LiquidityAtStartingPoint", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
+        Properties.Add("Runtime_LiquidityAtStartingPoint", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
         ' BrowseGUID ties the field to the company object type; the next line does the same
         ' for charts of accounts.
-        Properties.Add("Runtime_Company_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Long, True).BrowseGUID = Nortavex.Business.Constants.Organization.Objects.Company.Guid
-        Properties.Add("Runtime_ChartOfAccounts_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Long, True).BrowseGUID = Nortavex.Business.Constants.Finance.Objects.ChartOfAccounts.Guid
-        Properties.Add("Runtime_DateFrom", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, True)
-        Properties.Add("Runtime_DateUntil", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, True)
-        Properties.Add("Runtime_BufferDays", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True)
-        Properties.Add("Runtime_AvgFulfillmentDays", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True)
-        Properties.Add("Runtime_AvgDelayBetweenFulfillmentAndPaymentsDays", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True)
-        Properties.Add("Runtime_EstimatedVAT", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
+        Properties.Add("Runtime_Company_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True).BrowseGUID = Nortavex.Business.Constants.Organization.Objects.Company.Guid
+        Properties.Add("Runtime_ChartOfAccounts_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True).BrowseGUID = Nortavex.Business.Constants.Finance.Objects.ChartOfAccounts.Guid
+        Properties.Add("Runtime_DateFrom", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True)
+        Properties.Add("Runtime_DateUntil", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True)
+        Properties.Add("Runtime_BufferDays", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+        Properties.Add("Runtime_AvgFulfillmentDays", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+        Properties.Add("Runtime_AvgDelayBetweenFulfillmentAndPaymentsDays", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+        Properties.Add("Runtime_EstimatedVAT", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 
     End Sub
 

@@ -88,7 +88,7 @@ Public Class PdfPreview
             If Me.DocumentId <> 0 Then
                 Dim fileDocument As Documents.FileDocument = Nothing
                 Try
-                    fileDocument = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(Me.DocumentId, BusinessItem.OpenStyle.View, Nothing)
+                    fileDocument = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(Me.DocumentId, BusinessItem.OpenStyle.OpenReadOnly, Nothing)
                     m_DocumentFilePathForPreview = fileDocument.GetDocumentCopy()
                 Finally
                     ' Closed in Finally, so the opened document is released even when making the

@@ -19,11 +19,11 @@ Public Class PostalCode
     Public Shared Sub OnAddActionsMenu(sharedactions As SharedActions, ItemID As Long, boi As OblaTec.BW2Browser.Infos.BusinessObjectInfo)
         If sharedactions.MenuItem.KeyExists("propertychange") Then
             Dim objMenuItem As MenuItem = sharedactions.MenuItem("propertychange")
-            ' City uses ExpansionMode.Always and language uses ExpansionMode.None.
+            ' City uses ExpansionMode.None and language uses ExpansionMode.None.
             sharedactions.AddPropertyChangeActions(objMenuItem, ItemID, boi, _
                 New PropertyChangeActionInfo() _
                 {New PropertyChangeActionInfo(Language.Lookup_Language_Dimension_ID, PropertyChangeActionInfo.ExpansionMode.None), _
-                New PropertyChangeActionInfo(Address_City_Consts.City, PropertyChangeActionInfo.ExpansionMode.Always)})
+                New PropertyChangeActionInfo(Address_City_Consts.City, PropertyChangeActionInfo.ExpansionMode.None)})
         End If
     End Sub
 

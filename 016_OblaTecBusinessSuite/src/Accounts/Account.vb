@@ -39,14 +39,14 @@ Namespace Accounts
 			Me.Menus.Add("SaveAndNew", "SaveAndNew", "GenSaveNew", "TTTSaveAndNew")
 
 			' These runtime fields are filled by RefreshAccountTotals, in slot order 0 to 7.
-			Me.Properties.Add("Runtime_TotalCurrentYear", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add("Runtime_TotalLastYear", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add("Runtime_OpenInvoices", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add("Runtime_OpenAbos", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add("Runtime_OpenOffers", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add("Runtime_OpenOrders", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add("Runtime_OpenCreditNotes", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add("Runtime_BuyingPower", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
+			Me.Properties.Add("Runtime_TotalCurrentYear", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_TotalLastYear", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_OpenInvoices", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_OpenAbos", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_OpenOffers", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_OpenOrders", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_OpenCreditNotes", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_BuyingPower", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
 		End Sub
 
 		Protected Overrides Sub OnBeforeSave(ByRef Cancel As Boolean)
@@ -170,7 +170,7 @@ Namespace Accounts
 					Dim tg As BW2Browser.Controls.TreeGrid = Me.Host.Control("TGItemSecuritySettings")
 					If tg.InnerTable IsNot Nothing AndAlso tg.InnerTable.RowCount = 0 Then
 						cancel = True
-						Me.MsgBox("SecuritySettingActiveWithoutAssignments", "Prime", BW2Browser.Forms.MessageBoxStyle.Warning, BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+						Me.MsgBox("SecuritySettingActiveWithoutAssignments", "Prime", BW2Browser.Forms.MessageBoxStyle.Exclamation, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
 					End If
 				End If
 			End If
@@ -456,7 +456,7 @@ Namespace Accounts
 
 		Private Const CoordinateDegreeToKilometersRatio As Decimal = 111D
 
-		<CallableAction(CallableActionMode.MultiSelection)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub GetCoordinates(aci As BusinessObjects.ActionCallerInfo)
 			If aci.RelatedItemIDRange.Count = 0 Then Exit Sub
 
@@ -530,7 +530,7 @@ Namespace Accounts
 
 #Region "SetAccountActive/SetAccountInactive"
 
-		<CallableAction(CallableActionMode.MultiSelection)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub SetActive(aci As BusinessObjects.ActionCallerInfo)
 			Dim bo As BusinessItem = aci.GetCallingBusinessItem(False)
 			If bo Is Nothing OrElse aci.RelatedItemIDRange.Any() = False Then Exit Sub
@@ -544,7 +544,7 @@ Namespace Accounts
 			SetAccountsActive(bo.Portal, aci.RelatedItemIDRange, True)
 		End Sub
 
-		<CallableAction(CallableActionMode.MultiSelection)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub SetInactive(aci As BusinessObjects.ActionCallerInfo)
 			Dim bo As BusinessItem = aci.GetCallingBusinessItem(False)
 			If bo Is Nothing OrElse aci.RelatedItemIDRange.Any() = False Then Exit Sub
@@ -583,7 +583,7 @@ Namespace Accounts
 			Using dbs = accountPortal.CreateTransactionalDBScript()
 				For Each accountId In ids
 					proc.SetAccountActive(dbs, accountId, isActive)
-					Dim boAccount = dbs.Portal.OpenItem(accountId, BusinessItem.OpenStyle.Modal, Nothing)
+					Dim boAccount = dbs.Portal.OpenItem(accountId, BusinessItem.OpenStyle.Normal, Nothing)
 					Try
 						boAccount.Properties("Account_Active").Value = isActive
 						boAccount.SaveAndCloseToDBScript(dbs, False)
@@ -601,7 +601,7 @@ Namespace Accounts
 
 #Region "BrowseOnOsmMap"
 
-		<CallableAction(CallableActionMode.MultiSelection)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Async Sub BrowseOnOsmMap(aci As BusinessObjects.ActionCallerInfo)
 			If aci.RelatedItemIDRange.Count = 0 Then Exit Sub
 
@@ -611,7 +611,7 @@ Namespace Accounts
 			Dim controller = ContainerFactory.GetItem(Of Nortavex.Business.Map.IOsmMapController)(Nothing)
 			controller.Init(bo)
 			Dim view = Await controller.GetMap(aci.RelatedItemIDRange,
-			                                   Sub(accountId) bo.OpenItem(accountId, BusinessItem.OpenStyle.Modal, Nothing).Show(),
+			                                   Sub(accountId) bo.OpenItem(accountId, BusinessItem.OpenStyle.Normal, Nothing).Show(),
 			                                   Nothing)
 			If view Is Nothing Then Exit Sub
 
@@ -627,7 +627,7 @@ Namespace Accounts
 		''' Search for addresses within a given area. The radius is entered in the area search wizard which is automatically
 		''' opened when calling this action.  
 		''' </summary>
-		<CallableAction(CallableActionMode.SingleSelection)>
+		<CallableAction(CallableActionMode.None)>
 		Public Async Sub AreaSearch()
 			Dim latitude = Properties("Account_Latitude").ValueAsDecimal
 			Dim longitude = Properties("Account_Longitude").ValueAsDecimal
@@ -667,7 +667,7 @@ Namespace Accounts
 				.Action = Sub(mapItem) AddToRoutePlan(currentPortal, {mapItem.Id}).RunSync()
 			}
 			Dim view = Await controller.GetMap(accountIds,
-			                                   Sub(accountId) currentPortal.OpenItem(accountId, BusinessItem.OpenStyle.Modal, Nothing).Show(),
+			                                   Sub(accountId) currentPortal.OpenItem(accountId, BusinessItem.OpenStyle.Normal, Nothing).Show(),
 			                                   {addToSalesTrip})
 			If view Is Nothing Then Exit Sub
 

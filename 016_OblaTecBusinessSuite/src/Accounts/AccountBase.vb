@@ -10,7 +10,7 @@ Public Class AccountBase
 
 	Public Shared Sub OnAddActionsMenu(ByVal sharedactions As BW2Browser.BusinessObjects.SharedActions, ByVal ItemID As Long, ByVal boi As BW2Browser.Infos.BusinessObjectInfo)
 		If (sharedactions.MenuItem.KeyExists("propertychange")) Then
-			sharedactions.AddPropertyChangeActions(sharedactions.MenuItem("propertychange"), ItemID, boi, New BW2Browser.Tools.PropertyChangeActionInfo() {New BW2Browser.Tools.PropertyChangeActionInfo("Account_Type_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.AlwaysExpanded, False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Sales_Status_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.AlwaysExpanded, False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Purchase_Status_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.AlwaysExpanded, False), New BW2Browser.Tools.PropertyChangeActionInfo(), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Sales_Taxcode_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.AlwaysExpanded, False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Purchase_Taxcode_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.AlwaysExpanded, False), New BW2Browser.Tools.PropertyChangeActionInfo(), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Language_Dimension_ID", CType(2, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Territory_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.AlwaysExpanded, False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Sales_Personnel_ID", CType(0, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Support_Personnel_ID", CType(0, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False), New BW2Browser.Tools.PropertyChangeActionInfo(), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Priority_Dimension_ID", CType(2, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Flag_Dimension_ID", CType(2, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False)})
+			sharedactions.AddPropertyChangeActions(sharedactions.MenuItem("propertychange"), ItemID, boi, New BW2Browser.Tools.PropertyChangeActionInfo() {New BW2Browser.Tools.PropertyChangeActionInfo("Account_Type_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Sales_Status_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Purchase_Status_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False), New BW2Browser.Tools.PropertyChangeActionInfo(), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Sales_Taxcode_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Purchase_Taxcode_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False), New BW2Browser.Tools.PropertyChangeActionInfo(), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Language_Dimension_ID", CType(2, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Territory_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Sales_Personnel_ID", CType(0, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Support_Personnel_ID", CType(0, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False), New BW2Browser.Tools.PropertyChangeActionInfo(), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Priority_Dimension_ID", CType(2, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False), New BW2Browser.Tools.PropertyChangeActionInfo("Account_Flag_Dimension_ID", CType(2, BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode), False)})
 		End If
 
 		Dim securitysettingbgi As BusinessObjectGroupInfo = boi.Portal.ConfigurationInfo.BusinessObjectGroupInfos("9d300de9-c7ac-466d-bcea-9c47c6ddcd4f")
@@ -94,10 +94,10 @@ Public Class AccountBase
 
 	End Sub
 
-	<CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ToolbarButton)>
+	<CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
 	Public Sub GetSearchData()
 		If Not Nortavex.Accounts.Search.AccountSearch.CheckSearchProviders() Then
-			MsgBox("NoAddressSearchProviders", "Prime", BW2Browser.Forms.MessageBoxStyle.IsTypeButtonGroupButton1, CType(0, BW2Browser.Forms.MessageBoxButtonStyle), Nothing, "")
+			MsgBox("NoAddressSearchProviders", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, CType(0, BW2Browser.Forms.MessageBoxButtonStyle), Nothing, "")
 			Return
 		End If
 
@@ -137,7 +137,7 @@ Public Class AccountBase
 		MoveRelationsTo("995837f1-b13f-4010-aef1-85d6b56b8797", 0, "", "")
 	End Sub
 
-	<CallableAction(BW2Browser.BusinessObjects.CallableActionMode.TaskGroupButton)>
+	<CallableAction(BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
 	Public Shared Sub ShowAddressesOnGoogleMap(aci As ActionCallerInfo)
 
 		If aci.RelatedItemIDRange.Length > 0 Then
@@ -190,7 +190,7 @@ Public Class AccountBase
 		End If
 	End Sub
 
-	<CallableAction(BW2Browser.BusinessObjects.CallableActionMode.TaskGroupButton)>
+	<CallableAction(BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
 	Public Shared Async Sub AddToRoutePlan(ByVal aci As ActionCallerInfo)
 		' As an Async Sub, any exception from the awaited call goes to the synchronization
 		' context, not to the caller.
@@ -244,7 +244,7 @@ Public Class AccountBase
 		Dim parentItem As BusinessItem = Nothing
 		Dim newTripItem As BusinessItem = Nothing
 		Try
-			parentItem = portal.OpenItem(routePlanId, Nortavex.Business.Constants.Sales.Objects.SalesTrip.Id, BusinessItem.OpenStyle.View)
+			parentItem = portal.OpenItem(routePlanId, Nortavex.Business.Constants.Sales.Objects.SalesTrip.Id, BusinessItem.OpenStyle.OpenReadOnly)
 			Using dbs As DBScript = portal.CreateDBScript()
 				' All new plan items are saved in one transaction, run by the single Execute
 				' below.

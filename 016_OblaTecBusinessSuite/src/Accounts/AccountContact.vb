@@ -35,9 +35,9 @@ Public Class AccountContact
         ' The account's phone and email are shown only for saved contacts, read from the cache by
         ' the stored account ID.
         If (Me.ID <> 0) Then
-            Dim bp As BusinessProperty = Me.Properties.Add("Runtime_Account_Phone1MainNumber", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Phone)
+            Dim bp As BusinessProperty = Me.Properties.Add("Runtime_Account_Phone1MainNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctPhoneNumber)
             bp.ManagedValue = Me.Portal.Cache.GetItemTextFormatted(CLng(Me.Properties("AccountContact_Account_ID").Value), "[{Account_Phone1}]")
-            bp = Me.Properties.Add("Runtime_Account_Email1MainEmail", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Email)
+            bp = Me.Properties.Add("Runtime_Account_Email1MainEmail", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctEmailAddress)
             bp.ManagedValue = Me.Portal.Cache.GetItemTextFormatted(CLng(Me.Properties("AccountContact_Account_ID").Value), "[{Account_Email1}]")
         End If
         Menus.Add("AssignDocumentLinkRole", "AssignDocumentLinkRole", "actioninfo")
@@ -54,7 +54,7 @@ Public Class AccountContact
             ' while the value is still a ResolveID. It copies the account's language to the
             ' contact.
             If Not Me.SuppressSubRequests AndAlso sender.Name = "AccountContact_Account_ID" AndAlso Not sender.IsEmpty AndAlso Not TypeOf sender.Value Is ResolveID Then
-                parentItem = Me.Portal.OpenItem(CLng(sender.Value), BusinessItem.OpenStyle.Prime, Nothing)
+                parentItem = Me.Portal.OpenItem(CLng(sender.Value), BusinessItem.OpenStyle.Normal, Nothing)
                 Me.Properties("AccountContact_Language_Dimension_ID").Value = parentItem.Properties("Account_Language_Dimension_ID").Value
             End If
         Catch ex As Exception
@@ -68,16 +68,16 @@ Public Class AccountContact
     Public Shared Sub OnAddActionsMenu(ByVal sharedactions As SharedActions, ByVal ItemID As Int64, ByVal boi As BusinessObjectInfo)
         If sharedactions.MenuItem.KeyExists("propertychange") Then
             Dim MainMenuItem As MenuItem = sharedactions.MenuItem("propertychange")
-            Dim ContactActions() As PropertyChangeActionInfo = {New PropertyChangeActionInfo("AccountContact_Influence_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.ShortText),
+            Dim ContactActions() As PropertyChangeActionInfo = {New PropertyChangeActionInfo("AccountContact_Influence_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None),
                                                                 New PropertyChangeActionInfo,
-                                                                New PropertyChangeActionInfo("AccountContact_Language_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.MultiLineText),
+                                                                New PropertyChangeActionInfo("AccountContact_Language_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None),
                                                                 New PropertyChangeActionInfo("AccountContact_Sales_Personnel_ID"),
                                                                 New PropertyChangeActionInfo("AccountContact_Support_Personnel_ID"),
                                                                 New PropertyChangeActionInfo,
-                                                                New PropertyChangeActionInfo("AccountContact_Gift_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.ShortText),
+                                                                New PropertyChangeActionInfo("AccountContact_Gift_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None),
                                                                 New PropertyChangeActionInfo,
-                                                                New PropertyChangeActionInfo("AccountContact_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.MultiLineText),
-                                                                New PropertyChangeActionInfo("AccountContact_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.MultiLineText)}
+                                                                New PropertyChangeActionInfo("AccountContact_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None),
+                                                                New PropertyChangeActionInfo("AccountContact_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None)}
             sharedactions.AddPropertyChangeActions(MainMenuItem, ItemID, boi, ContactActions)
 
         End If
@@ -291,19 +291,19 @@ AND ContactRecipientRole_DeliveryDocumentType_Dimension_ID IN ({String.Join(",",
                 If bp.Name.StartsWith("AccountContact_") Then
                     Dim personnelpropname As String = "Personnel_" & bp.Name.Substring("AccountContact_".Length)
                     If Not Personnelboi.PropertyInfos.KeyExists(personnelpropname) Then Continue For
-                    If bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.DateTime Then
+                    If bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tDate Then
                         If UpdatePersonnelPropertySQL <> "" Then UpdatePersonnelPropertySQL &= ","
                         UpdatePersonnelPropertySQL &= personnelpropname & "=" & BusinessProperty.GetTimeStamp(CDate(bp.Value), DateFormat.GeneralDate)
-                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.Decimal Then
+                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal Then
                         If UpdatePersonnelPropertySQL <> "" Then UpdatePersonnelPropertySQL &= ","
                         UpdatePersonnelPropertySQL &= personnelpropname & "=" & CDec(bp.Value)
-                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.Int OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.Int64 OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.Double Then
+                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tInteger OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tInteger OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal Then
                         If UpdatePersonnelPropertySQL <> "" Then UpdatePersonnelPropertySQL &= ","
                         UpdatePersonnelPropertySQL &= personnelpropname & "=" & CInt(bp.Value)
-                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.Long Then
+                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tInteger Then
                         If UpdatePersonnelPropertySQL <> "" Then UpdatePersonnelPropertySQL &= ","
                         UpdatePersonnelPropertySQL &= personnelpropname & "=" & CLng(bp.Value)
-                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.String OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.Memo Then
+                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tString OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tString Then
                         If UpdatePersonnelPropertySQL <> "" Then UpdatePersonnelPropertySQL &= ","
                         UpdatePersonnelPropertySQL &= personnelpropname & "=" & CDBStr(bp.Value)
                     End If
@@ -338,7 +338,7 @@ AND ContactRecipientRole_DeliveryDocumentType_Dimension_ID IN ({String.Join(",",
     ''' Sets the related contacts active status to true.
     ''' </summary>
     ''' <param name="aci">The caller information.</param>
-    <CallableAction(CallableActionMode.RelatedItems)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub SetActive(ByVal aci As ActionCallerInfo)
         Dim item As BusinessItem = aci.GetCallingBusinessItem()
         If item IsNot Nothing AndAlso aci.RelatedItemIDRange.Any Then
@@ -353,7 +353,7 @@ AND ContactRecipientRole_DeliveryDocumentType_Dimension_ID IN ({String.Join(",",
     ''' Sets the related contacts active status to false.
     ''' </summary>
     ''' <param name="aci">The caller information.</param>
-    <CallableAction(CallableActionMode.RelatedItems)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub SetInactive(ByVal aci As ActionCallerInfo)
         Dim item As BusinessItem = aci.GetCallingBusinessItem()
         If item IsNot Nothing AndAlso aci.RelatedItemIDRange.Any Then

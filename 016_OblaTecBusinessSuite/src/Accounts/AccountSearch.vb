@@ -45,11 +45,11 @@ Public Class AccountSearch
 
     'Create the properties
     For Each key As String In SearchProperyNames
-      Properties.Add(key, BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
+      Properties.Add(key, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
     Next
     ' A single property serves as the editor for every IsChecked cell. BeforeEditCell loads it
     ' from the row and BeforeStopEdit writes it back.
-    Properties.Add("MergedProperties_IsChecked", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True)
+    Properties.Add("MergedProperties_IsChecked", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
 
     'Initialise the different search providers
     m_SearchProviders = New Dictionary(Of String, AccountsSearchProvider)
@@ -68,7 +68,7 @@ Public Class AccountSearch
       Next
     End If
 
-    Dim providerProperty As BusinessProperty = Properties.Add("Account_SearchProvider", BusinessProperty.BusinessPropertyDataTypeEnum.List, True)
+    Dim providerProperty As BusinessProperty = Properties.Add("Account_SearchProvider", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
     If m_SearchProviders.Count > 0 Then
       Dim items As New OblaTec.BW2Browser.Tools.ListItems(True)
       For i As Integer = 0 To m_SearchProviders.Count - 1
@@ -182,14 +182,14 @@ Public Class AccountSearch
 
   Protected Overridable Sub FillOutMergeProperties()
     m_MergePropertiesTable = New Table()
-    m_MergePropertiesTable.Columns.Add("MergedProperties_ID", DataTypeEnum.[Integer])
-    m_MergePropertiesTable.Columns.Add("MergedProperties_BOID", DataTypeEnum.[Integer])
-    m_MergePropertiesTable.Columns.Add("IsChecked", DataTypeEnum.[Boolean])
-    m_MergePropertiesTable.Columns.Add("Status", DataTypeEnum.[String])
-    m_MergePropertiesTable.Columns.Add("PropertyName", DataTypeEnum.[Text])
-    m_MergePropertiesTable.Columns.Add("PropertyNameTranslation", DataTypeEnum.[Text])
-    m_MergePropertiesTable.Columns.Add("PropertyValue", DataTypeEnum.[Text])
-    m_MergePropertiesTable.Columns.Add("SearchProviderValue", DataTypeEnum.[Text])
+    m_MergePropertiesTable.Columns.Add("MergedProperties_ID", DataTypeEnum.tInteger)
+    m_MergePropertiesTable.Columns.Add("MergedProperties_BOID", DataTypeEnum.tInteger)
+    m_MergePropertiesTable.Columns.Add("IsChecked", DataTypeEnum.tBoolean)
+    m_MergePropertiesTable.Columns.Add("Status", DataTypeEnum.tString)
+    m_MergePropertiesTable.Columns.Add("PropertyName", DataTypeEnum.tString)
+    m_MergePropertiesTable.Columns.Add("PropertyNameTranslation", DataTypeEnum.tString)
+    m_MergePropertiesTable.Columns.Add("PropertyValue", DataTypeEnum.tString)
+    m_MergePropertiesTable.Columns.Add("SearchProviderValue", DataTypeEnum.tString)
 
     If Not m_SearchResultsTable Is Nothing Then
       If m_SearchResultsTable.RowCount > 0 Then
@@ -343,24 +343,24 @@ Public Class AccountSearch
     Else
       text = String.Format(text, e.Message)
     End If
-    MsgBox(text, "Prime", MessageBoxStyle.Error)
+    MsgBox(text, "Prime", MessageBoxStyle.Critical)
   End Sub
 
   Private Sub SearchInternalComplete(ByVal sender As Object, ByVal e As EventArgs) Handles m_SearchProvider.OnSearchComplete
     Dim outTable As New Table()
-    outTable.Columns.Add("Account_LastName", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_FirstName", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_PostalCode", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_City", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_Street", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_HouseNumber", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_Phone", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_Phone1Type", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_Phone1", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_Phone2Type", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_Phone2", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_Email", DataTypeEnum.Text)
-    outTable.Columns.Add("Account_Homepage", DataTypeEnum.Text)
+    outTable.Columns.Add("Account_LastName", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_FirstName", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_PostalCode", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_City", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_Street", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_HouseNumber", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_Phone", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_Phone1Type", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_Phone1", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_Phone2Type", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_Phone2", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_Email", DataTypeEnum.tString)
+    outTable.Columns.Add("Account_Homepage", DataTypeEnum.tString)
 
     ' The column names above must match the source names used in FillOutMergeProperties.
     m_SearchResultsTable = outTable

@@ -89,7 +89,7 @@ Public Class ActivityBase
         MyBase.OnCreate()
         Dim p As BusinessProperty
 
-        p = Properties.Add("Runtime_Duration", BusinessProperty.BusinessPropertyDataTypeEnum.Int32)
+        p = Properties.Add("Runtime_Duration", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
         Dim ListItemsDuration As New ListItems(False)
         ' add a few fix values
         Dim DurationInMinutes As Integer() = Nortavex.ContainerFactory.GetItem(Of ITimeIntervalValueProvider).ReminderMinutesBeforeStart.ToArray()
@@ -97,7 +97,7 @@ Public Class ActivityBase
         p.ListItems = ListItemsDuration
         SetDuration()
 
-        p = Properties.Add("Runtime_ReminderDuration", BusinessProperty.BusinessPropertyDataTypeEnum.Int32)
+        p = Properties.Add("Runtime_ReminderDuration", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
         p.ListItems = ListItemsDuration.Clone()
         CheckReminderDuration()
         SetReminderDuration()
@@ -126,7 +126,7 @@ Public Class ActivityBase
                 " AND Activity_ProjectAccount_ID IS NOT NULL")
             DeleteInfo.AdditionalDBScript.AddIf(BW2Global.DBCondition.ISTRUE, "HCE")
             BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript,
-                BW2Global.ServerEventEnum.ReloadFormState, "[{ResultSet.HCE.Activity_Item_ID}]")
+                BW2Global.ServerEventEnum.UpdateEvent, "[{ResultSet.HCE.Activity_Item_ID}]")
             DeleteInfo.AdditionalDBScript.AddEndIf()
 
             If Not DeleteInfo.HardDelete AndAlso Not DeleteInfo.IsForceDelete(ItemID) AndAlso BOI.IsInGroup("02f9f887-1a14-42cc-85b5-67c718748e5f") Then
@@ -193,7 +193,7 @@ Public Class ActivityBase
         'write mutation
         dbs.AddWriteMutation(itemId, itemBoid)
 
-        Dim se As New BW2Browser.ServerEventInfo(BW2Global.ServerEventEnum.Delete, itemId, itemBoid, userId, Int64.MaxValue, String.Empty, String.Empty)
+        Dim se As New BW2Browser.ServerEventInfo(BW2Global.ServerEventEnum.DeleteEvent, itemId, itemBoid, userId, Int64.MaxValue, String.Empty, String.Empty)
         se.DataDictionary = GetItemAssignmentEventDetailsOnDelete(dbs.Portal, itemId, itemBoid)
         dbs.Portal.PostServerEvent(dbs, se, TargetType.Group)
     End Sub
@@ -215,7 +215,7 @@ Public Class ActivityBase
         Dim attachment As DocumentBase = Nothing
         Dim attachmentStream As IO.MemoryStream = Nothing
         Try
-            attachment = Portal.CurrentInstance.OpenItem(docId, BusinessItem.OpenStyle.Open_ReadOnly)
+            attachment = Portal.CurrentInstance.OpenItem(docId, BusinessItem.OpenStyle.OpenReadOnly)
             attachmentStream = New IO.MemoryStream(attachment.GetBytes())
             Dim formatter As New BinaryFormatter()
             Return DirectCast(formatter.Deserialize(attachmentStream), Dictionary(Of String, Byte()))
@@ -278,9 +278,9 @@ Public Class ActivityBase
     ''' <remarks></remarks>
     Protected Overrides Sub OnPostServerEvent(se As BusinessItem.PostServerEventStructure, ByRef cancel As Boolean)
         MyBase.OnPostServerEvent(se, cancel)
-        If (se.EventType = BW2Global.ServerEventEnum.Write) OrElse (se.EventType = BW2Global.ServerEventEnum.Delete AndAlso
+        If (se.EventType = BW2Global.ServerEventEnum.UpdateEvent) OrElse (se.EventType = BW2Global.ServerEventEnum.DeleteEvent AndAlso
         ((TypeOf (se.Item_ID) Is Int64) OrElse (TypeOf (se.Item_ID) Is String AndAlso IsNumeric(se.Item_ID))) AndAlso CLng(se.Item_ID) = ID) Then
-            If IsPrivate() AndAlso (se.EventType = BW2Global.ServerEventEnum.Write OrElse Not Properties("Activity_Private_Dimension_ID").HasChanged) Then
+            If IsPrivate() AndAlso (se.EventType = BW2Global.ServerEventEnum.UpdateEvent OrElse Not Properties("Activity_Private_Dimension_ID").HasChanged) Then
                 Dim targetPersonnelId As Int64 = Properties("Activity_AssignedTo_Personnel_ID").Value
                 If CBool(targetPersonnelId) Then
                     PostServerEvent(se.Dbs, se.EventType, se.Source_ID, targetPersonnelId, se.Filter)
@@ -294,12 +294,12 @@ Public Class ActivityBase
                 End If
             End If
         End If
-        If se.EventType = BW2Global.ServerEventEnum.Delete OrElse se.EventType = BW2Global.ServerEventEnum.Write Then
+        If se.EventType = BW2Global.ServerEventEnum.DeleteEvent OrElse se.EventType = BW2Global.ServerEventEnum.UpdateEvent Then
             se.DataDictionary("Activity_AssignedTo_Personnel_ID") = Properties("Activity_AssignedTo_Personnel_ID").ValueAsInt64.ToString
             se.DataDictionary("Activity_AssignedTo_Team_ID") = Properties("Activity_AssignedTo_Team_ID").ValueAsInt64.ToString
             se.DataDictionary("Activity_Status_Dimension_ID") = Properties("Activity_Status_Dimension_ID").ValueAsInt64.ToString
             se.DataDictionary("Activity_Private_Dimension_ID") = Properties("Activity_Private_Dimension_ID").ValueAsInt64.ToString
-            If se.EventType = BW2Global.ServerEventEnum.Delete Then
+            If se.EventType = BW2Global.ServerEventEnum.DeleteEvent Then
                 se.DataDictionary("Original_Activity_Private_Dimension_ID") = CStr(Properties("Activity_Private_Dimension_ID").OriginalValue)
                 se.DataDictionary("Original_Activity_AssignedTo_Personnel_ID") = CStr(Properties("Activity_AssignedTo_Personnel_ID").OriginalValue)
                 se.DataDictionary("Original_Activity_AssignedTo_Team_ID") = CStr(Properties("Activity_AssignedTo_Team_ID").OriginalValue)
@@ -584,8 +584,8 @@ Public Class ActivityBase
                     New PropertyChangeActionInfo("Activity_AssignedTo_Team_ID"),
                     New PropertyChangeActionInfo("Activity_AssignedTo_Personnel_ID"),
                     New PropertyChangeActionInfo(),
-                    New PropertyChangeActionInfo("Activity_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Dimensions),
-                    New PropertyChangeActionInfo("Activity_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Dimensions)
+                    New PropertyChangeActionInfo("Activity_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension),
+                    New PropertyChangeActionInfo("Activity_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension)
                 }
             Else
                 propertychangeinfosExcluded = {
@@ -594,8 +594,8 @@ Public Class ActivityBase
                     New PropertyChangeActionInfo("Activity_Project_ID"),
                     New PropertyChangeActionInfo("Activity_ProjectTask_ID"),
                     New PropertyChangeActionInfo(),
-                    New PropertyChangeActionInfo("Activity_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Dimensions),
-                    New PropertyChangeActionInfo("Activity_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Dimensions)
+                    New PropertyChangeActionInfo("Activity_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension),
+                    New PropertyChangeActionInfo("Activity_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension)
                 }
             End If
             sharedactions.AddPropertyChangeActions(propertychange, ItemID, boi, propertychangeinfosExcluded)
@@ -628,7 +628,7 @@ Public Class ActivityBase
                 forbiddenValues = {boi.Portal.GetItemIDbyGUID("b3cf8c07-e489-4360-9b06-ee46f3b1c7f0")}
             End If
             Dim boi_Activities As BW2Browser.Infos.BusinessObjectInfo = boi.Portal.ConfigurationInfo.BusinessObjectInfos("5197d365-75b9-4d73-bae6-f6da5dfcd6c5")
-            sharedactions.AddPropertyExpandedActions(currentPrivacyState, boi_Activities, boi.PropertyInfos("Activity_Private_Dimension_ID"), PropertyChangeActionInfo.ExpansionMode.ListItems, Nothing, forbiddenValues)
+            sharedactions.AddPropertyExpandedActions(currentPrivacyState, boi_Activities, boi.PropertyInfos("Activity_Private_Dimension_ID"), PropertyChangeActionInfo.ExpansionMode.LoadFromCache, Nothing, forbiddenValues)
         End If
     End Sub
 
@@ -789,7 +789,7 @@ Public Class ActivityBase
         SetReminder(Date.Now.AddMinutes(minutes))
     End Sub
 
-    <CallableAction(CallableActionMode.[Const])>
+    <CallableAction(CallableActionMode.None)>
     Public Sub MarkComplete()
         Properties("Activity_Status_Dimension_ID").Value = GetStatusCompletedGUID()
         Properties("Activity_DateReminder").Value = Nothing
@@ -800,7 +800,7 @@ Public Class ActivityBase
     ''' Restores activity when recycled
     ''' </summary>
     ''' <remarks></remarks>
-    <CallableAction(CallableActionMode.[Const])>
+    <CallableAction(CallableActionMode.None)>
     Public Overridable Sub RestoreFromRecycleBin()
         Silent = True
         Properties("Activity_RecycleBin").Value = False
@@ -840,7 +840,7 @@ Public Class ActivityBase
         Properties("Activity_Recurrence_ID").Value = Nothing
     End Sub
 
-    <CallableAction(CallableActionMode.Dynamic)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub ShowCreateQuoteFromActivityWizard()
         Dim createQuoteFromActivityWizard = DirectCast(CreateItem(Nortavex.Business.Constants.Sales.Objects.CreateQuoteFromActivityWizard.Guid, False), CreateQuoteFromActivityWizard)
         createQuoteFromActivityWizard.Properties("Runtime_Account_ID").Value = Properties("Activity_Account_ID").ValueAsInt64
@@ -864,7 +864,7 @@ Public Class ActivityBase
         End If
     End Sub
 
-    <CallableAction(CallableActionMode.OnRelatedItems)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub GenerateActivities(aci As ActionCallerInfo)
         If aci.RelatedItemIDRange.Length > 0 Then
             Dim wizard As GenerateActivityWizard = CType(BW2Browser.Portal.CurrentInstance.CreateItem(Nortavex.Business.Constants.Activities.Objects.GenerateActivitiesWizard.Guid, False), GenerateActivityWizard)
@@ -896,7 +896,7 @@ Public Class ActivityBase
         Return False
     End Function
 
-    <CallableAction(CallableActionMode.OnRelatedItems)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub AssignActivityToSupportCase(aci As ActionCallerInfo)
         Dim currentPortal As BW2Browser.Portal = aci.GetCallingBusinessItem().Portal
         If currentPortal.Application.Interactive = False Then Exit Sub
@@ -905,7 +905,7 @@ Public Class ActivityBase
         Dim supportCaseID As Int64
         Dim pressedButton As MessageBoxButton
         supportCaseID = If(singleItem, aci.GetCallingBusinessItem()).Browse(Nortavex.Business.Constants.CustomerServices.Groups.ServiceOrder.Guid, 0, "", "", pressedButton)
-        If pressedButton = MessageBoxButton.Cancel OrElse pressedButton = MessageBoxButton.Ignore Then Exit Sub
+        If pressedButton = MessageBoxButton.Cancel OrElse pressedButton = MessageBoxButton.Cancel Then Exit Sub
 
         If singleItem IsNot Nothing Then
             singleItem.Properties("Activity_Item_ID").Value = supportCaseID
@@ -916,7 +916,7 @@ Public Class ActivityBase
             End If
         Else
             For Each itemId As ItemUniqueId In aci.RelatedItemUniqueIdRange
-                Dim item As ActivityBase = currentPortal.OpenTypedItem(Of ActivityBase)(itemId, BusinessItem.OpenStyle.Open_Normal)
+                Dim item As ActivityBase = currentPortal.OpenTypedItem(Of ActivityBase)(itemId, BusinessItem.OpenStyle.Normal)
                 Try
                     item.Properties("Activity_Item_ID").Value = supportCaseID
                     item.SaveAndClose()

@@ -234,7 +234,7 @@ WHERE Activity3_ID = {id} AND Activity3_MDNResponseStatus = {MdnResponseStatusRe
         Dim [email] As EmailBase = Nothing
         Try
             tsConnectivityMail.Information($"An Email with id = [{id}] requires confirmation receipt.")
-            [email] = CType(portal.OpenItem(id, BusinessItem.OpenStyle.Interactive, Nothing), EmailBase)
+            [email] = CType(portal.OpenItem(id, BusinessItem.OpenStyle.Normal, Nothing), EmailBase)
 
             If [email].ShouldSendDispositionNotification() Then
                 [email].SendMessageDispositionNotificationAndClose()
@@ -801,12 +801,12 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
                    AddressOf Attachment_BusyStateChanged
 
         Properties.Add("BusinessWideWeb_Email_Required_ToEmail",
-            BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeMemo, True, PropertyInfo.ContentType.Text, 0)
-        Properties.Add("Runtime_Cc", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeMemo, True, PropertyInfo.ContentType.Text, 0)
-        Properties.Add("Runtime_Bcc", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeMemo, True, PropertyInfo.ContentType.Text, 0)
-        Properties.Add("Runtime_ReplyTo", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeMemo, True, PropertyInfo.ContentType.Text, 0)
-        Properties.Add("Runtime_ReplyTo_Cc", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeMemo, True, PropertyInfo.ContentType.Text, 0)
-        Properties.Add("Runtime_DateSent", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeDate, True, PropertyInfo.ContentType.Text, 0)
+            BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("Runtime_Cc", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("Runtime_Bcc", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("Runtime_ReplyTo", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("Runtime_ReplyTo_Cc", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("Runtime_DateSent", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
 
         MyBase.OnCreate(context)
 
@@ -1463,8 +1463,8 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
                        m_Related_Email_ID & " AND Activity_Icon_Dimension_ID=" & m_Related_Email_FromIcon_ID)
             Dim ActivityItem As BusinessItem = Nothing
             Try
-                ActivityItem = OpenItem(m_Related_Email_ID, BusinessItem.OpenStyle.Interactive, Nothing)
-                ActivityItem.PostServerEvent(dbs, ServerEventEnum.UpdateCache, Portal.User.ID, m_Related_Email_Destination_ID, "")
+                ActivityItem = OpenItem(m_Related_Email_ID, BusinessItem.OpenStyle.Normal, Nothing)
+                ActivityItem.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, Portal.User.ID, m_Related_Email_Destination_ID, "")
             Finally
                 BusinessItem.CloseItemIfOpen(ActivityItem)
 
@@ -2032,7 +2032,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
                     Return False
 
             Dim languageChoice As MessageBoxButton = MsgBox(
-                "ReplaceEmailSignature", "Prime", MessageBoxStyle.Yes_No, MessageBoxButtonStyle.Button2, Nothing, "")
+                "ReplaceEmailSignature", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, Nothing, "")
             If languageChoice <> MessageBoxButton.Yes _
                 Then _
                     Return False
@@ -2095,7 +2095,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
                 Return False
             End If
 
-            Dim result As MessageBoxButton = MsgBox("ReplaceEmailContent", "Prime", MessageBoxStyle.Yes_No, MessageBoxButtonStyle.Button2, Nothing, "")
+            Dim result As MessageBoxButton = MsgBox("ReplaceEmailContent", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, Nothing, "")
             If result <> MessageBoxButton.Yes Then
                 Return False
             End If
@@ -2381,20 +2381,20 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
 
 #Region "Actions"
 
-    <CallableAction(CallableActionMode.NotBatchable Or CallableActionMode.BrowsableActivity Or
-        CallableActionMode.BrowsableEmail)>
+    <CallableAction(CallableActionMode.DisableBatchOpen Or CallableActionMode.None Or
+        CallableActionMode.None)>
     Public Overridable Sub Forward()
         CreateNewMail(EmailBase.Type.Forward)
     End Sub
 
-    <CallableAction(CallableActionMode.NotBatchable Or CallableActionMode.BrowsableActivity Or
-        CallableActionMode.BrowsableEmail)>
+    <CallableAction(CallableActionMode.DisableBatchOpen Or CallableActionMode.None Or
+        CallableActionMode.None)>
     Public Overridable Sub Reply()
         CreateNewMail(EmailBase.Type.Reply)
     End Sub
 
-    <CallableAction(CallableActionMode.NotBatchable Or CallableActionMode.BrowsableActivity Or
-        CallableActionMode.BrowsableEmail)>
+    <CallableAction(CallableActionMode.DisableBatchOpen Or CallableActionMode.None Or
+        CallableActionMode.None)>
     Public Overridable Sub ReplyAll()
         CreateNewMail(EmailBase.Type.ReplyAll)
     End Sub
@@ -2403,7 +2403,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
     ''' Lets the user pick only active signatures of the current account whose purpose is unset or
     ''' matches new mail or reply/forward. Without multiple signatures the user is told so.
     ''' </summary>
-    <CallableAction(CallableActionMode.DocumentProcessing)>
+    <CallableAction(CallableActionMode.None)>
     Public Overridable Sub ChangeSignature()
         If m_EmailAccountInfoProvider Is Nothing OrElse Properties("Activity_Remarks").ReadOnly _
             Then _
@@ -2445,7 +2445,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
 
             Properties("Activity_Remarks").Value = content
         Else
-            MsgBox("NoSignaturesToChange", "Prime", MessageBoxStyle.OK, MessageBoxButtonStyle.Button1, Nothing, "")
+            MsgBox("NoSignaturesToChange", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
         End If
     End Sub
 
@@ -2799,7 +2799,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
                             " AND DocumentLink_Document_ID = " & document.ID & " AND DocumentLink_Item_ID = " & ID
 
                         dbs.AddMark("InconsistentDocumentLinkToCopayAsAttachment")
-                        dbs.AddCheck(CheckType.Exists, selectSQL)
+                        dbs.AddCheck(CheckType.NonEmpty, selectSQL)
                         CopyAsAttachment(dbs, Me, document)
                         dbs.AddDeleteItemsUnchecked(selectSQL, Constants.DocumentManagement.Objects.DocumentLink.Id)
                         dbs.AddMark("")
@@ -2914,7 +2914,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
         }
     End Function
 
-    <CallableAction(CallableActionMode.Printable Or CallableActionMode.NotBatchable)>
+    <CallableAction(CallableActionMode.None Or CallableActionMode.DisableBatchOpen)>
     Public Sub PrintEmail()
         ItemRead = True
 
@@ -3262,7 +3262,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
 
         Catch ex As Exception
             Portal.Trace.Log(ex, "Failed to create an email copy", Me)
-            MsgBox("Failed to create an email copy: " & ex.Message, "error", MessageBoxStyle.OK, MessageBoxButtonStyle.Button1, Nothing, "")
+            MsgBox("Failed to create an email copy: " & ex.Message, "error", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
         End Try
     End Sub
 
@@ -3496,7 +3496,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             )) > 0 Then
             Dim msg As String = GetCaptionByKey(("SpamEmailAddressCheckPrompt"))
             msg = Replace(msg, "[{EmailAddress}]", MailAddress)
-            If MsgBox(msg, "Prime", MessageBoxStyle.Yes_No, MessageBoxButtonStyle.Button2, Nothing, "") <> MessageBoxButton.Yes _
+            If MsgBox(msg, "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, Nothing, "") <> MessageBoxButton.Yes _
                 Then _
                     Return
         End If
@@ -3547,11 +3547,11 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
     ''' <summary>
     ''' An exception ends the loop, so later ids are skipped; it is logged once.
     ''' </summary>
-    <CallableAction(CallableActionMode.MassProcessing)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub RestoreArchiveEmails(aci As ActionCallerInfo)
         Try
             For Each emailId As Long In aci.RelatedItemIDRange
-                Dim email As EmailBase = CType(Portal.CurrentInstance.OpenItem(emailId, BusinessItem.OpenStyle.Interactive, Nothing), EmailBase)
+                Dim email As EmailBase = CType(Portal.CurrentInstance.OpenItem(emailId, BusinessItem.OpenStyle.Normal, Nothing), EmailBase)
                 email.RestoreArchiveEmail()
                 email.Close()
             Next
@@ -3564,7 +3564,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
     ''' Removes all queue entries in one statement and posts a cache update for each email.
     ''' RelatedItemBOIDRange must line up with RelatedItemIDRange.
     ''' </summary>
-    <CallableAction(CallableActionMode.MassProcessing Or CallableActionMode.MustWriteToDB)>
+    <CallableAction(CallableActionMode.SharedAction Or CallableActionMode.SharedAction)>
     Public Shared Sub CancelSendingEmails(aci As ActionCallerInfo)
         Try
             Using dbs As DBScript = aci.GetCallingBusinessItem(False).Portal.CreateDBScript()
@@ -3578,7 +3578,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
                 For emailIndex As Integer = 0 To aci.RelatedItemIDRange.Length - 1
                     aci.GetCallingBusinessItem(False).Portal.PostServerEvent(
                         dbs,
-                        ServerEventEnum.UpdateCache,
+                        ServerEventEnum.UpdateEvent,
                         aci.RelatedItemIDRange(emailIndex),
                         aci.RelatedItemBOIDRange(emailIndex),
                         Long.MaxValue, Long.MaxValue, "", "")
@@ -3591,7 +3591,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
         End Try
     End Sub
 
-    <CallableAction(CallableActionMode.MassProcessing)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub AssignEmailToSupportCase(aci As ActionCallerInfo)
         AssignActivityToSupportCase(aci)
 
@@ -3603,8 +3603,8 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
     ''' </summary>
     Protected Overrides Sub OnPostServerEvent(se As BusinessItem.PostServerEventStructure, ByRef cancel As Boolean)
         MyBase.OnPostServerEvent(se, cancel)
-        If se.EventType = ServerEventEnum.UpdateCache OrElse
-           se.EventType = ServerEventEnum.ServerBusinessItemCreate Then
+        If se.EventType = ServerEventEnum.UpdateEvent OrElse
+           se.EventType = ServerEventEnum.CreateEvent Then
 
             If Properties("Activity_Item_ID").HasChanged AndAlso Not Properties("Activity_Item_ID").IsEmpty Then
                 If Properties("Activity_Status_Dimension_ID").ValueAsInt64 =
@@ -3702,7 +3702,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             message = LocalizableMessageTranslator.Translate(failedMessage)
 
             Portal.Trace.Log(ex, message, Me)
-            MsgBox(message, "error", MessageBoxStyle.OK, MessageBoxButtonStyle.Button1, Nothing, "")
+            MsgBox(message, "error", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
         End Try
     End Function
 

@@ -42,7 +42,7 @@ Namespace Activities
 
             Try
 
-                iObject = Me.OpenItem(m_id, BusinessItem.OpenStyle.BW2Open, Nothing)
+                iObject = Me.OpenItem(m_id, BusinessItem.OpenStyle.Normal, Nothing)
 
                 If iObject Is Nothing Then Exit Sub
 
@@ -56,12 +56,12 @@ Namespace Activities
             Catch ioEx As BW2SecurityException
 
                 ' Security failures are only shown to the user, not logged.
-                Me.MsgBox(ioEx.Message, "SecurityException", MessageBoxStyle.MsgError, MessageBoxButtonStyle.OK, Nothing, "")
+                Me.MsgBox(ioEx.Message, "SecurityException", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
             Catch ioEx As Exception
 
                 Call Portal.Trace.Log(ioEx, Me)
-                Call Me.MsgBox(ioEx.Message, "ActionExceptionTitle", MessageBoxStyle.MsgError, MessageBoxButtonStyle.OK, Nothing, "")
+                Call Me.MsgBox(ioEx.Message, "ActionExceptionTitle", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
                 Try
 

@@ -49,7 +49,7 @@ Namespace Activities
                     ' level whenever its protection level is anything other than 0.
                     If e.StringArgument("ContainerName") = "ContainerKeyDataInfo" AndAlso Me.ReadOnly AndAlso Portal.User.IsAdmin = False AndAlso
                         CByte(e.Argument("ProtectionLevel")) <> 0 Then
-                        e.Argument("ProtectionLevel") = RoleProtector.ProtectionLevel.Visible
+                        e.Argument("ProtectionLevel") = RoleProtector.ProtectionLevel.Read
                     End If
 
             End Select
@@ -203,7 +203,7 @@ Namespace Activities
             Catch ex As Exception
                 ' Every error is shown as a message box, including the cancellation for a missing
                 ' list name.
-                MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Finally
                 Application.EndHourglass()
             End Try

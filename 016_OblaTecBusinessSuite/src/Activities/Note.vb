@@ -11,7 +11,7 @@ Namespace Activities
         Implements Nortavex.Business.CRM.Activity.IReminderActivityItem
 
         ''' <summary>User action to mark the item as completed.</summary>
-        <CallableAction(CallableActionMode.Effective)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub Complete() Implements Nortavex.Business.CRM.Activity.IReminderActivityItem.Complete
 
             Me.MarkComplete()

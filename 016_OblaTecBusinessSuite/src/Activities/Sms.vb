@@ -96,9 +96,9 @@ Namespace Activities
                 Dim ev As OblaTec.BW2Browser.Controls.TagInputControl.TagDoubleClicked = DirectCast(e, OblaTec.BW2Browser.Controls.TagInputControl.TagDoubleClicked)
                 If ev.Tag.CanOpen Then
                     If Me.ReadOnly Then
-                        Me.OpenItem(ev.Tag.ItemID, ev.Tag.ItemBOID, BusinessItem.OpenStyle.ReadOnly).Show()
+                        Me.OpenItem(ev.Tag.ItemID, ev.Tag.ItemBOID, BusinessItem.OpenStyle.OpenReadOnly).Show()
                     Else
-                        Me.OpenItem(ev.Tag.ItemID, ev.Tag.ItemBOID, BusinessItem.OpenStyle.Edit).Show()
+                        Me.OpenItem(ev.Tag.ItemID, ev.Tag.ItemBOID, BusinessItem.OpenStyle.OpenForWrite).Show()
                     End If
                 End If
                 ev = Nothing
@@ -482,7 +482,7 @@ Namespace Activities
             m_SalutationMark = Me.Portal.RegistryEntry("5d641507-bdd4-4088-b741-fd2571b151d2")
             ' A missing registry entry becomes an empty mark.
             If m_SalutationMark Is Nothing Then m_SalutationMark = ""
-            Me.Properties.Add("Runtime_DateSent", BusinessProperty.BusinessPropertyDataTypeEnum.xvtDateTime, True)
+            Me.Properties.Add("Runtime_DateSent", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True)
 
             If ID = 0 Then
                 MyBase.OnCreate()
@@ -810,7 +810,7 @@ Namespace Activities
             Dim Adr As String = ""
             Dim bi As BusinessItem = Nothing
             Try
-                bi = Me.OpenItem(ID, BusinessItem.OpenStyle.ReadOnly, Nothing)
+                bi = Me.OpenItem(ID, BusinessItem.OpenStyle.OpenReadOnly, Nothing)
                 Dim lstMobiles As New ArrayList
                 For Each p As BusinessProperty In bi.Properties.GetProperties()
                     If p.IsCellPhone AndAlso p.DisplayValue() <> "" Then lstMobiles.Add(p.Name)
@@ -1177,7 +1177,7 @@ Namespace Activities
                     id = CreateEmailCopy(dbs, Nothing)
                     dbs.Execute()
                 End Using
-                Me.Portal.OpenItem(id, BusinessItem.OpenStyle.Edit).Show()
+                Me.Portal.OpenItem(id, BusinessItem.OpenStyle.OpenForWrite).Show()
             Catch ex As Exception
                 Me.Portal.Trace.Log(ex, "Failed to create an email copy", Me)
                 Me.MsgBox("Failed to create an email copy: " & ex.Message, "error", CType(1, MessageBoxStyle), CType(0, MessageBoxButtonStyle))

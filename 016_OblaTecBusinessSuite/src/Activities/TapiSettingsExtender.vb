@@ -25,7 +25,7 @@ Public Class TapiSettingsExtender
 
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
-        Dim prop As BusinessProperty = MyItem.Properties.Add("Computer_TelephoneAddresses", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, Infos.PropertyInfo.ContentType.None, 0)
+        Dim prop As BusinessProperty = MyItem.Properties.Add("Computer_TelephoneAddresses", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         prop.Value = Portal.User.GetPlattformSetting("Computer_TelephoneAddresses", Infos.User.PlattformSettingLevel.UserSite)
         Dim theHandler As TelephoneHandler = TryCast(Application.TelephoneHandler, TelephoneHandler)
         If theHandler IsNot Nothing Then

@@ -63,7 +63,7 @@ Namespace Activities
             ' Holds the localized call state text that RefreshButtonsState and OnControlEvent
             ' write.
             Me.Properties.Add("BusinessWideWeb_PhoneCall_Required_CallStateDisplayName",
-                              BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0)
+                              BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
             ' Numbers are only loaded for active statuses; a closed activity keeps whatever list
             ' it had.
@@ -279,7 +279,7 @@ Namespace Activities
         Public Sub DoCall() Implements ITelephoneHandlerConsumer.DoCall
             Dim toNumber As String = CStr(Me.Properties("Activity_To").Value)
             If toNumber = "" Then
-                Me.MsgBox("CallNumerNotSpecified", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                Me.MsgBox("CallNumerNotSpecified", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Exit Sub
             End If
             If Me.callHandler IsNot Nothing Then
@@ -329,7 +329,7 @@ Namespace Activities
 
                 ' An ItemID of 0 has no record to read numbers from, so the submenu is removed.
                 If Not ItemID = 0 Then
-                    PhoneCall = DirectCast(boi.Portal.OpenItem(ItemID, BusinessItem.OpenStyle.Default, Nothing), TelephoneCall)
+                    PhoneCall = DirectCast(boi.Portal.OpenItem(ItemID, BusinessItem.OpenStyle.Normal, Nothing), TelephoneCall)
                     Try
                         Dim Phones As ListItems = PhoneCall.GetPhoneNumberList()
                         If Phones IsNot Nothing Then
@@ -340,7 +340,7 @@ Namespace Activities
                                     ' OnSharedActionInvoke.
                                     sharedactions.AddSharedActionToMenu(PhoneNumbersMenuItem,
                                                                         "Phone:" & CStr(phone.Key), "", "phonedial", "", Nothing,
-                                                                        ActionInfo.ActionShowInToolbar.Never, ActionInfo.ControlActionAvailability.Always).CurrentCaption = phone.CurrentCaption
+                                                                        ActionInfo.ActionShowInToolbar.No, ActionInfo.ControlActionAvailability.All).CurrentCaption = phone.CurrentCaption
                                 Next
                                 ' Finally still runs on this exit, so the opened item is closed.
                                 Exit Sub
@@ -400,7 +400,7 @@ Namespace Activities
         Protected Overridable Sub AddPhoneNumbers(ID As Long, l As ListItems)
             ' ID 0 means no linked record and adds nothing.
             If Not ID = 0 Then
-                Dim bi As BusinessItem = OpenItem(ID, BusinessItem.OpenStyle.Default, Nothing)
+                Dim bi As BusinessItem = OpenItem(ID, BusinessItem.OpenStyle.Normal, Nothing)
                 Try
                     Dim names() As String = bi.Properties.GetNames()
                     For i As Int32 = 0 To names.Length - 1
@@ -441,7 +441,7 @@ Namespace Activities
         Public Overrides Function GetStatusCompletedGUID() As String
             Return "baeb2190-4cbb-493d-a1cc-d7d8103864a7"
         End Function
-        <CallableAction(CallableActionMode.Modify)>
+        <CallableAction(CallableActionMode.OpenForWrite)>
         Public Overloads Sub Complete() Implements IReminderActivityItem.Complete
             Me.MarkComplete()
         End Sub

@@ -73,7 +73,7 @@ Namespace Activities
 							OnDataException(ex, Me.Silent)
 							Return
 						Catch ex As Exception
-							MyBase.MsgBox(ex.Message, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Critical, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+							MyBase.MsgBox(ex.Message, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Critical, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
 							Return
 						End Try
 					End If
@@ -95,7 +95,7 @@ Namespace Activities
 			' posted only alongside that save.
 			If TemplateSelectorId <> 0 Then
 				Portal.PostServerEvent(dbs,
-					OblaTec.BW2Global.ServerEventEnum.EntityModified,
+					OblaTec.BW2Global.ServerEventEnum.UpdateEvent,
 					TemplateSelectorId,
 					Nortavex.Business.Constants.Activities.Objects.TemplateSelector.Id,
 					Portal.User.ID,

@@ -34,7 +34,7 @@ Namespace Activities
 			MyBase.OnCreate()
 			' Related item for the assignment written on first save; 0 means no assignment is
 			' written.
-			Properties.Add("Runtime_RelatedItem_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, PropertyInfo.ContentType.NotSet, 0)
+			Properties.Add("Runtime_RelatedItem_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 		End Sub
 		Private Sub OnAfterSave(item As BusinessItem) Handles MyBase.AfterSave
 			' Re-applied after saving so that the object type locks once the selector has an ID.
@@ -154,7 +154,7 @@ WHERE DocumentTemplate_ActivityTemplateSelector_ID = {ID}")
 			Dim srcTemplate As BusinessItem
 			For x As Integer = 0 To templateTable.RowCount - 1
 				Try
-					srcTemplate = Portal.OpenItem(CLng(templateTable.GetValue(x, "Template_ID")), BusinessItem.OpenStyle.None, Nothing)
+					srcTemplate = Portal.OpenItem(CLng(templateTable.GetValue(x, "Template_ID")), BusinessItem.OpenStyle.Normal, Nothing)
 
 					Dim dstTemplate = srcTemplate.CreateItemCopy()
 					' The property that exists tells an activity template from a document

@@ -151,7 +151,7 @@ Namespace Administration
             ' Rows are marked first and deleted afterwards, so no row is removed while IsRowToHide
             ' is still reading the table.
             If Not (tb.Columns.Exists("RuntimeHide")) Then
-                tb.Columns.Add("RuntimeHide", BW2Global.DataTypeEnum.Boolean)
+                tb.Columns.Add("RuntimeHide", BW2Global.DataTypeEnum.tBoolean)
             End If
 
             Dim found As Boolean = False

@@ -5,9 +5,9 @@ Public Class DocumentArchiveSettings
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
 
-        Properties.Add("Runtime_Extensions", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.bpDataTypeString, True, BW2Browser.Infos.PropertyInfo.ContentType.bpContentDefault, 0)
-        Properties.Add("Runtime_MinimumSize", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.bpDataTypeLong, True, BW2Browser.Infos.PropertyInfo.ContentType.bpContentDefault, 0)
-        Dim prop As BW2Browser.BusinessObjects.BusinessProperty = Properties.Add("Runtime_Identifier_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.bpDataTypeGUID, True, BW2Browser.Infos.PropertyInfo.ContentType.bpContentDefault, 0)
+        Properties.Add("Runtime_Extensions", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("Runtime_MinimumSize", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Dim prop As BW2Browser.BusinessObjects.BusinessProperty = Properties.Add("Runtime_Identifier_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
         prop.BrowseGUID = "bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b"
         ' The browse list and the validation rule use the same identifier GUID, so a value picked
         ' in the browser also passes validation.
@@ -27,8 +27,8 @@ Public Class DocumentArchiveSettings
         ' OK closes with an Ok result only after the user answers Yes to the backup warning. On
         ' No, no result is set here, so the dialog is not confirmed.
         If e.Name = "Click" AndAlso sender.Name = "ButtonOK" Then
-            If MsgBox("DocumentArchiveDirectoryBackupWarning", "ArchiveDirectoryBackupWarningTitle", BW2Browser.Forms.MessageBoxStyle.bw2YesNo, BW2Browser.Forms.MessageBoxButtonStyle.bw2Exclamation, Nothing, "") = BW2Browser.Forms.MessageBoxButton.bw2ButtonYes Then
-                DialogResult = BW2DialogResult.bw2DialogResultOk
+            If MsgBox("DocumentArchiveDirectoryBackupWarning", "ArchiveDirectoryBackupWarningTitle", BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "") = BW2Browser.Forms.MessageBoxButton.Yes Then
+                DialogResult = BW2DialogResult.OK
             End If
         End If
 

@@ -10,8 +10,8 @@ Namespace Administration
 
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
-            Properties.Add("Runtime_BankAuthenticationPubKeyHash", BusinessProperty.BusinessPropertyDataTypeEnum.String)
-            Properties.Add("Runtime_BankEncryptionPubKeyHash", BusinessProperty.BusinessPropertyDataTypeEnum.String)
+            Properties.Add("Runtime_BankAuthenticationPubKeyHash", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("Runtime_BankEncryptionPubKeyHash", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
         End Sub
 
         Protected Overrides Sub OnControlEvent(ByVal sender As OblaTec.BW2Browser.Forms.Control, ByVal e As OblaTec.BW2Browser.Forms.ControlEventArg)
@@ -19,7 +19,7 @@ Namespace Administration
             ' Only a click on btnOK (case-insensitive name) sets Accepted. Any other way of
             ' closing leaves DialogResult untouched.
             If e.Name = "Click" AndAlso "btnOK".Equals(sender.Name, StringComparison.InvariantCultureIgnoreCase) Then
-                DialogResult = BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.Accepted
+                DialogResult = BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK
             End If
         End Sub
 

@@ -51,7 +51,7 @@ Namespace Administration
         End Sub
 
         Private Sub CreateRuntimeFields()
-            With Properties.Add("Runtime_ContactName", BusinessProperty.BusinessPropertyDataTypeEnum.String)
+            With Properties.Add("Runtime_ContactName", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
                 .ReadOnly = True
             End With
             ' In WithoutPin mode only Runtime_ContactName exists. Code that reads other Runtime_
@@ -59,15 +59,15 @@ Namespace Administration
             If connectorOpenMode = EbicsConnectorOpenMode.WithoutPin Then
                 Properties("ExternalConnector_UserName").ReadOnly = True
             Else
-                With Properties.Add("Runtime_CertificateThumbprint", BusinessProperty.BusinessPropertyDataTypeEnum.String)
+                With Properties.Add("Runtime_CertificateThumbprint", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
                     .ReadOnly = True
                 End With
-                With Properties.Add("Runtime_BankName", BusinessProperty.BusinessPropertyDataTypeEnum.String)
+                With Properties.Add("Runtime_BankName", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
                     .RequiresValue = True
                 End With
                 ' The keys 4 and 5 must match the UInteger values of EbicsVersion that
                 ' SetRuntimeFields writes.
-                With Properties.Add("Runtime_EbicsVersion", BusinessProperty.BusinessPropertyDataTypeEnum.StaticList)
+                With Properties.Add("Runtime_EbicsVersion", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
                     .ReadOnly = True
                     Dim items As New ListItems(False)
                     items.Add(4L, "H004")
@@ -78,10 +78,10 @@ Namespace Administration
 
                 EbicsBtfParametersHelper.CreateBtfParameterRuntimeFields(Me)
 
-                With Properties.Add("Runtime_PaymentOrderStartDate", BusinessProperty.BusinessPropertyDataTypeEnum.Date)
+                With Properties.Add("Runtime_PaymentOrderStartDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate)
                     .RequiresValue = True
                 End With
-                With Properties.Add("Runtime_AccountStatementDateStart", BusinessProperty.BusinessPropertyDataTypeEnum.Date)
+                With Properties.Add("Runtime_AccountStatementDateStart", BusinessProperty.BusinessPropertyDataTypeEnum.tDate)
                     .RequiresValue = True
                 End With
             End If
@@ -299,7 +299,7 @@ Namespace Administration
                     ' the bank's letter.
                     dialog.Properties("Runtime_BankAuthenticationPubKeyHash").Value = FormatHex(bankKeys.Item1, 16)
                     dialog.Properties("Runtime_BankEncryptionPubKeyHash").Value = FormatHex(bankKeys.Item2, 16)
-                    If dialog.ShowDialog() = OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.Accepted Then
+                    If dialog.ShowDialog() = OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK Then
                         connectorConfiguration.AcceptBankKeys(IO.Path.Combine(BW2Browser.Portal.TempPath, "Ebics"))
                         Properties("ExternalConnector_Status_Dimension_ID").Value = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusActivated.Id
                     Else

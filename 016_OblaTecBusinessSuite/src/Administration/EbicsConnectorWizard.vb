@@ -34,19 +34,19 @@ Public Class EbicsConnectorWizard
 
         ' Every runtime field requires a value. InitEbicsAccount enforces this before it builds
         ' anything.
-        Me.Properties.Add("Runtime_ContactName", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Default, 0).RequiresValue = True
-        Me.Properties.Add("Runtime_CertificateThumbprint", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Default, 0).RequiresValue = True
-        Me.Properties.Add("Runtime_HostId", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Default, 0).RequiresValue = True
-        Me.Properties.Add("Runtime_Uri", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Default, 0).RequiresValue = True
-        Me.Properties.Add("Runtime_UserId", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Default, 0).RequiresValue = True
-        Me.Properties.Add("Runtime_PartnerId", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Default, 0).RequiresValue = True
-        Me.Properties.Add("Runtime_BankName", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Default, 0).RequiresValue = True
-        Me.Properties.Add("Runtime_UserName", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.Default, 0).RequiresValue = True
-        Me.Properties.Add("Runtime_PaymentOrderStartDate", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, PropertyInfo.ContentType.Default, 0).RequiresValue = True
+        Me.Properties.Add("Runtime_ContactName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+        Me.Properties.Add("Runtime_CertificateThumbprint", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+        Me.Properties.Add("Runtime_HostId", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+        Me.Properties.Add("Runtime_Uri", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+        Me.Properties.Add("Runtime_UserId", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+        Me.Properties.Add("Runtime_PartnerId", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+        Me.Properties.Add("Runtime_BankName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+        Me.Properties.Add("Runtime_UserName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+        Me.Properties.Add("Runtime_PaymentOrderStartDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
 
         ' ListStrict with a single entry allows only this value. The stored number, not its label,
         ' is cast to PrimeEbicsVersion through CByte, so it must fit in a byte.
-        With Me.Properties.Add("Runtime_EbicsVersion", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, PropertyInfo.ContentType.Default, 0)
+        With Me.Properties.Add("Runtime_EbicsVersion", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             .RequiresValue = True
             Dim listItems As New ListItems(False)
             listItems.Add(&H5&, "H005")
@@ -57,7 +57,7 @@ Public Class EbicsConnectorWizard
 
         ' These list values are cast to PrimeEbicsSecurityCode in InitEbicsAccount, so they must
         ' stay valid members of that enum.
-        With Me.Properties.Add("Runtime_AuthenticationVersion", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, PropertyInfo.ContentType.Default, 0)
+        With Me.Properties.Add("Runtime_AuthenticationVersion", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             .RequiresValue = True
             Dim listItems As New ListItems(False)
             listItems.Add(&H200&, "X002")
@@ -66,7 +66,7 @@ Public Class EbicsConnectorWizard
             .Value = &H200&
         End With
 
-        With Me.Properties.Add("Runtime_EncryptionVersion", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, PropertyInfo.ContentType.Default, 0)
+        With Me.Properties.Add("Runtime_EncryptionVersion", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             .RequiresValue = True
             Dim listItems As New ListItems(False)
             listItems.Add(&H20000&, "E002")
@@ -76,7 +76,7 @@ Public Class EbicsConnectorWizard
         End With
 
         ' Two signature versions are offered, and the second entry is the default.
-        With Me.Properties.Add("Runtime_SignatureVersion", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, PropertyInfo.ContentType.Default, 0)
+        With Me.Properties.Add("Runtime_SignatureVersion", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             .RequiresValue = True
             Dim listItems As New ListItems(False)
             listItems.Add(&H2&, "A005")
@@ -91,7 +91,7 @@ Public Class EbicsConnectorWizard
         EbicsBtfParametersHelper.CreateBtfParameterRuntimeFields(Me)
         EbicsBtfParametersHelper.SetBtfParameterRuntimeFields(Me, New EbicsConnectorConfiguration(), True)
 
-        Dim acctStmntDateStart = Me.Properties.Add("Runtime_AccountStatementDateStart", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, PropertyInfo.ContentType.Default, 0)
+        Dim acctStmntDateStart = Me.Properties.Add("Runtime_AccountStatementDateStart", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
         acctStmntDateStart.RequiresValue = True
         ' Defaults to today. InitEbicsAccount later drops any time part with .Date.
         acctStmntDateStart.Value = DateTime.Today()
@@ -105,7 +105,7 @@ Public Class EbicsConnectorWizard
     ''' Order matters: validation runs first, then the certificate check, then the configuration is
     ''' built and saved. A failure in any step leaves nothing saved.
     ''' </summary>
-    <CallableAction(CallableActionMode.Default)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub InitEbicsAccount()
 
         Dim itProp As DictionaryEntry
@@ -258,7 +258,7 @@ Public Class EbicsConnectorWizard
     ''' Lets the user test the thumbprint without saving. Only a LocalizableException is turned into
     ''' a message; any other exception propagates.
     ''' </summary>
-    <CallableAction(CallableActionMode.Default)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub CheckCertificate()
 
         Try

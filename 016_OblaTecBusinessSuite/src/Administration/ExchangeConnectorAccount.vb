@@ -63,8 +63,8 @@ Namespace Administration
 
             ' These hold the connector's encrypted secret and salt so that DecryptPasswordProperty
             ' can read them by property name in Authorize.
-            Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
-            Properties.Add("Runtime_ExternalConnector_PasswordSalt", BusinessProperty.BusinessPropertyDataTypeEnum.Money, True)
+            Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+            Properties.Add("Runtime_ExternalConnector_PasswordSalt", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 
             ' A new account starts inactive. It takes the parent connector's mode if the parent
             ' has that property, otherwise ExchangeServer. Existing accounts get their mode in
@@ -291,7 +291,7 @@ Namespace Administration
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.UserMode)>
+        <CallableAction(CallableActionMode.Interactive)>
         Public Async Sub Authorize()
 
             ' Saving first gives a new account the ID that is passed to the authorization.
@@ -349,19 +349,19 @@ Namespace Administration
                 ' check in OnBeforeSave applies.
                 Save()
 
-                MsgBox("SuccessfullyAuthorized", "Prime", MessageBoxStyle.MsgInformation)
+                MsgBox("SuccessfullyAuthorized", "Prime", MessageBoxStyle.Information)
 
             Catch ex As LocalizableException
 
                 ExchangeConnector.ts.Error(ex, "Failed to authorize in Exchange account")
-                MsgBox(LocalizableMessageTranslator.Translate(ex.LocalizableMessage), "Prime", MessageBoxStyle.MsgInformation)
+                MsgBox(LocalizableMessageTranslator.Translate(ex.LocalizableMessage), "Prime", MessageBoxStyle.Information)
 
             Catch ex As OperationCanceledException
                 'Ignore
             Catch ex As Exception
 
                 ExchangeConnector.ts.Error(ex, "Failed to authorize in Exchange account")
-                MsgBox(ex.Message, "Prime", MessageBoxStyle.MsgInformation)
+                MsgBox(ex.Message, "Prime", MessageBoxStyle.Information)
 
             End Try
 

@@ -23,8 +23,8 @@ Namespace Administration
 			' Disabled until the grid reports a selection.
 			Menus.Add(DeleteActionKey, "GridDeleteItem", "delete", "TTTGridDeleteItem").Enabled = False
 
-			Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.bpText, True, Infos.PropertyInfo.ContentType.None, 0)
-			Properties.Add("Runtime_ExternalConnector_PasswordSalt", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.bpInteger, True, Infos.PropertyInfo.ContentType.None, 0)
+			Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Runtime_ExternalConnector_PasswordSalt", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
 			If ID = 0 Then
 				Properties("ExternalConnectorUser_User_ID").ManagedValue = Me.Portal.User.ID

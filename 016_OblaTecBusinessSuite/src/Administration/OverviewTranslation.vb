@@ -42,9 +42,9 @@ Namespace Administration
       ' Slots 01 to 10 map to the numbered database columns. For example, Runtime_Caption_03 maps
       ' to Caption_Caption03.
       For I As Integer = 1 To 10
-        Properties.Add("Runtime_Check_" & String.Format("{0:00}", I), OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Bit, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Text, 0)
-        Properties.Add("Runtime_Caption_" & String.Format("{0:00}", I), OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Text, 0)
-        Properties.Add("Runtime_Description_" & String.Format("{0:00}", I), OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Text, 0)
+        Properties.Add("Runtime_Check_" & String.Format("{0:00}", I), OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("Runtime_Caption_" & String.Format("{0:00}", I), OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("Runtime_Description_" & String.Format("{0:00}", I), OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
       Next
     End Sub
 
@@ -125,7 +125,7 @@ Namespace Administration
         SqlArgs.Clear()
         Dim stCheck As New Text.StringBuilder()
         For I As Integer = 1 To 10
-          AppendToStatement(stCheck, "Runtime_Check_" & String.Format("{0:00}", I), "TranslationPending_" & String.Format("{0:00}", I), BW2Global.DataTypeEnum.Bit, SqlArgs)
+          AppendToStatement(stCheck, "Runtime_Check_" & String.Format("{0:00}", I), "TranslationPending_" & String.Format("{0:00}", I), BW2Global.DataTypeEnum.tBoolean, SqlArgs)
         Next
 
         If stCheck.Length > 0 Then
@@ -138,7 +138,7 @@ Namespace Administration
         ' statement.
         SqlArgs.Clear()
         For I As Integer = 1 To 10
-          AppendToStatement(stCheck, "Runtime_Caption_" & String.Format("{0:00}", I), "Caption_Caption" & String.Format("{0:00}", I), BW2Global.DataTypeEnum.Text, SqlArgs)
+          AppendToStatement(stCheck, "Runtime_Caption_" & String.Format("{0:00}", I), "Caption_Caption" & String.Format("{0:00}", I), BW2Global.DataTypeEnum.tString, SqlArgs)
         Next
 
         If stCheck.Length > 0 Then
@@ -150,7 +150,7 @@ Namespace Administration
           stCheck.Clear()
           SqlArgs.Clear()
           For I As Integer = 1 To 10
-            AppendToStatement(stCheck, "Runtime_Description_" & String.Format("{0:00}", I), "Description_Description" & String.Format("{0:00}", I), BW2Global.DataTypeEnum.Text, SqlArgs)
+            AppendToStatement(stCheck, "Runtime_Description_" & String.Format("{0:00}", I), "Description_Description" & String.Format("{0:00}", I), BW2Global.DataTypeEnum.tString, SqlArgs)
           Next
 
           If stCheck.Length > 0 Then
@@ -182,9 +182,9 @@ Namespace Administration
         If sb.Length > 0 Then sb.Append(",")
 
         Select Case Datatype
-          Case BW2Global.DataTypeEnum.Bit
+          Case BW2Global.DataTypeEnum.tBoolean
             sb.Append(" ").Append(DBName).Append(" = ").Append(CInt(Properties(PropName).Value))
-          Case BW2Global.DataTypeEnum.Text
+          Case BW2Global.DataTypeEnum.tString
             args.Add(CStr(Properties(PropName).Value))
             ' The placeholder number equals the argument's position. For example, a second changed
             ' caption becomes @2.

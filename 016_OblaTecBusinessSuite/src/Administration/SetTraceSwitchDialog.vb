@@ -92,14 +92,14 @@ Public Class SetTraceSwitchDialog
         Dim traceLevelListItems As New ListItems(True)
         ' The choices are the TraceLevel enum members, from Off to Verbose.
         traceLevelListItems.AddEnum(New TraceLevel, Nothing)
-        Me.Properties.Add("Runtime_TraceLevel", BusinessProperty.BusinessPropertyDataTypeEnum.Variant, True, PropertyInfo.ContentType.Default, 0).ListItems = traceLevelListItems
+        Me.Properties.Add("Runtime_TraceLevel", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).ListItems = traceLevelListItems
 
         Dim traceSwitchListItems As New ListItems(True)
         ' Key and label are both the switch name, so the stored value is the name itself.
         For i As Integer = 0 To TraceSwitches.Length - 1
             traceSwitchListItems.Add(TraceSwitches(i), TraceSwitches(i))
         Next
-        With Me.Properties.Add("Runtime_TraceSwitch", BusinessProperty.BusinessPropertyDataTypeEnum.Variant, True, PropertyInfo.ContentType.Default, 0)
+        With Me.Properties.Add("Runtime_TraceSwitch", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
             .ListItems = traceSwitchListItems
             ' Defaults to the first entry, so that entry's position in the array matters.
             .Value = TraceSwitches(0)

@@ -8,12 +8,12 @@ Public Class TracingConfiguration
         MyBase.OnCreate()
 
         Menus.Add("SetTraceSwitch", "SetTraceSwitch", "settings", "")
-        AddMenuItemController("SetTraceSwitch", SessionsGridName, "Custom", BW2Browser.BusinessObjects.BusinessItem.MenuItemControllerType.operatesTreeGridSelectedItem)
+        AddMenuItemController("SetTraceSwitch", SessionsGridName, "Custom", BW2Browser.BusinessObjects.BusinessItem.MenuItemControllerType.ContextMenu)
         Menus.Add("ResetAllTraceSwitches", "ResetAllTraceSwitches", "undo", "")
         Menus.Add("GetLogs", "GetLogs", "eventlog", "")
-        AddMenuItemController("GetLogs", SessionsGridName, "Custom", BW2Browser.BusinessObjects.BusinessItem.MenuItemControllerType.operatesTreeGridSelectedItem)
+        AddMenuItemController("GetLogs", SessionsGridName, "Custom", BW2Browser.BusinessObjects.BusinessItem.MenuItemControllerType.ContextMenu)
         Menus.Add("GetLogList", "GetLogList", "textdoc", "")
-        AddMenuItemController("GetLogList", SessionsGridName, "Custom", BW2Browser.BusinessObjects.BusinessItem.MenuItemControllerType.operatesTreeGridSelectedItem)
+        AddMenuItemController("GetLogList", SessionsGridName, "Custom", BW2Browser.BusinessObjects.BusinessItem.MenuItemControllerType.ContextMenu)
 
     End Sub
 
@@ -23,7 +23,7 @@ Public Class TracingConfiguration
         Select Case Key
             Case "SetTraceSwitch"
                 Dim dialog As SetTraceSwitchDialog = CreateItem("657514f2-cb23-4524-944a-8bd786c290d2", False)
-                If dialog.ShowDialog = BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.bw2DialogResultOk Then
+                If dialog.ShowDialog = BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK Then
                     Dim setlevelCmd As New Nortavex.Diagnostics.TracingConfigurationSetSwitchCommand(dialog.SwitchName, dialog.SwitchLevel)
                     PostTracingConfigurationRequest(setlevelCmd.ToString())
                 End If
@@ -68,7 +68,7 @@ Public Class TracingConfiguration
                 dbsql.AddBeginTransaction()
                 dbsql.AddCommitAllTransactionsOnExecute()
 
-                Portal.PostServerEventEx(dbsql, BW2Global.ServerEventEnum.TracingConfiguration, Nothing, Nothing, Int64.MaxValue, sessionServerID, "", command)
+                Portal.PostServerEventEx(dbsql, BW2Global.ServerEventEnum.TracingConfigurationRequest, Nothing, Nothing, Int64.MaxValue, sessionServerID, "", command)
 
                 dbsql.Execute()
             End Using

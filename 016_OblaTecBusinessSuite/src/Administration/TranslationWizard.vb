@@ -33,9 +33,9 @@ Namespace Administration
                 For j As Integer = 1 To Portal.Translation.CaptionCount
                     Dim strNumber As String = Format(j, "00")
                     If m_booleans.IndexOf(m_prefixes(i)) = -1 Then
-                        Properties.Add("Runtime_" & m_prefixes(i) & strNumber, BusinessProperty.BusinessPropertyDataTypeEnum.String, True, Infos.PropertyInfo.ContentType.None, 0)
+                        Properties.Add("Runtime_" & m_prefixes(i) & strNumber, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
                     Else
-                        Properties.Add("Runtime_" & m_prefixes(i) & strNumber, BusinessProperty.BusinessPropertyDataTypeEnum.Bool, True, Infos.PropertyInfo.ContentType.None, 0)
+                        Properties.Add("Runtime_" & m_prefixes(i) & strNumber, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
                     End If
 
                     If Parent IsNot Nothing AndAlso Parent.Properties.Exists(m_prefixes(i) & strNumber) Then
@@ -76,7 +76,7 @@ Namespace Administration
                     Dim strNumber As String = Format(j, "00")
                     If Parent IsNot Nothing AndAlso Parent.Properties.Exists(m_prefixes(i) & strNumber) Then
                         Select Case Properties("Runtime_" & m_prefixes(i) & strNumber).DataType
-                            Case BusinessProperty.BusinessPropertyDataTypeEnum.String
+                            Case BusinessProperty.BusinessPropertyDataTypeEnum.tString
                                 ' VB string comparison treats Nothing and an empty string as
                                 ' equal, so that pair is not a change.
                                 If CStr(Parent.Properties.Item(m_prefixes(i) & strNumber).Value) <> CStr(Properties("Runtime_" & m_prefixes(i) & strNumber).Value) Then
@@ -86,7 +86,7 @@ Namespace Administration
                                     ' the outer one.
                                     Exit For
                                 End If
-                            Case BusinessProperty.BusinessPropertyDataTypeEnum.Bool
+                            Case BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean
                                 If CBool(Parent.Properties.Item(m_prefixes(i) & strNumber).Value) <> CBool(Properties("Runtime_" & m_prefixes(i) & strNumber).Value) Then
                                     ' Changes detected, ask user if changes must be applied
                                     changedDetected = True

@@ -19,7 +19,7 @@ Public Class AttributeBase
 
         ' Runtime-only property that drives the type list; the stored value lives in
         ' Attribute_Datatype and is kept in step by OnPropertyChanged.
-        Properties.Add("Runtime_DataType", BusinessProperty.BusinessPropertyDataTypeEnum.None, True, PropertyInfo.ContentType.None, 0)
+        Properties.Add("Runtime_DataType", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, PropertyInfo.ContentType.ctNormal, 0)
     End Sub
 
     Protected Overrides Sub OnLayout()
@@ -27,11 +27,11 @@ Public Class AttributeBase
 
         Try
             Dim DataTypeList As New ListItems(True)
-            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.String, "AttributeType_1")
-            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.Integer, "AttributeType_2")
-            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.Long, "AttributeType_3")
-            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.Double, "AttributeType_4")
-            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.Relation, "AttributeType_5")
+            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tString, "AttributeType_1")
+            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, "AttributeType_2")
+            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, "AttributeType_3")
+            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, "AttributeType_4")
+            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tID, "AttributeType_5")
             DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.Characteristic, "AttributeType_6")
 
             Properties("Runtime_DataType").ListItems = DataTypeList
@@ -60,7 +60,7 @@ Public Class AttributeBase
                 If Not DataType = "" Then
                     Dim intDataType As BusinessProperty.BusinessPropertyDataTypeEnum = CType(DataType, BusinessProperty.BusinessPropertyDataTypeEnum)
                     Select Case intDataType
-                        Case BusinessProperty.BusinessPropertyDataTypeEnum.Relation
+                        Case BusinessProperty.BusinessPropertyDataTypeEnum.tID
                             Properties("Attribute_BusinessObject_ID").FindControl().Visible = True
                             Properties("Attribute_BusinessObject_ID").BrowseGUID = "6757bd16-bb73-4418-96b9-0371e087edee"
                             Properties("Attribute_Characteristic_ID").FindControl().Visible = False

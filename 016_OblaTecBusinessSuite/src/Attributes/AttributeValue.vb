@@ -19,11 +19,11 @@ Public Class AttributeValueBase
 				' A composite item is edited as a plain item, narrowed by the browse GUID and the
 				' dimension filter below.
 				If DataType = BusinessProperty.BusinessPropertyDataTypeEnum.CompositeItem Then
-						Properties.Add("Runtime_Value", BusinessProperty.BusinessPropertyDataTypeEnum.Item, True)
+						Properties.Add("Runtime_Value", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
 				Else
 						Properties.Add("Runtime_Value", DataType, True)
 				End If
-				If (DataType = BusinessProperty.BusinessPropertyDataTypeEnum.Item) Then
+				If (DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tID) Then
 						'Use the BO-Property to determine the External-Item class, which is used to present the value-selection:
 						Properties("Runtime_Value").BrowseGUID = Portal.GetItemGUIDbyID(BO_ID)
 				ElseIf DataType = BusinessProperty.BusinessPropertyDataTypeEnum.CompositeItem Then
@@ -41,7 +41,7 @@ Public Class AttributeValueBase
 				MyBase.OnEnterEditmode()
 				' If Init has not run, edit mode still needs Runtime_Value, so it falls back to
 				' the Item type.
-				If Not Properties.Exists("Runtime_Value") Then Properties.Add("Runtime_Value", BusinessProperty.BusinessPropertyDataTypeEnum.Item, True)
+				If Not Properties.Exists("Runtime_Value") Then Properties.Add("Runtime_Value", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
 		End Sub
 
 		''' <summary>
@@ -185,14 +185,14 @@ Public Class AttributeValueRange
 				' are locked for those types.
 				ValidateSyncUIState(Properties("AttributeValueRange_Operator_Dimension_ID").Value)
 				Select Case Properties("Runtime_Value").DataType
-						Case BusinessProperty.BusinessPropertyDataTypeEnum.Item, BusinessProperty.BusinessPropertyDataTypeEnum.CompositeItem
+						Case BusinessProperty.BusinessPropertyDataTypeEnum.tID, BusinessProperty.BusinessPropertyDataTypeEnum.CompositeItem
 								Properties("Runtime_Value2").ReadOnly = True
 								Properties("AttributeValueRange_Operator_Dimension_ID").ReadOnly = True
 				End Select
 		End Sub
 		Protected Overrides Sub OnEnterEditmode()
 				MyBase.OnEnterEditmode()
-				If Not Properties.Exists("Runtime_Value2") Then Properties.Add("Runtime_Value2", BusinessProperty.BusinessPropertyDataTypeEnum.Item, True)
+				If Not Properties.Exists("Runtime_Value2") Then Properties.Add("Runtime_Value2", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
 		End Sub
 
 		Protected Overrides Sub OnPropertyChanged(ByVal sender As BusinessProperty, ByVal OldValue As Object)

@@ -71,7 +71,7 @@ Namespace Cases
 			' gives the same result. Clients are then told to refresh their caches for the
 			' question.
 			dbs.AddSQL("UPDATE terpQuestions SET Question_AnswersCount = (SELECT COUNT(*) FROM terpAnswers WHERE Answer_Question_ID = " & questionId & ") WHERE Question_ID = " & questionId)
-			dbs.Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.UpdateAllClientCaches, questionId.ToString)
+			dbs.Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.UpdateEvent, questionId.ToString)
 		End Sub
 
         Public Event PropertyNeedsData As IRichContentItem.PropertyNeedsDataEventHandler Implements IRichContentItem.PropertyNeedsData

@@ -9,7 +9,7 @@ Namespace Cases
 Public Class CaseBase
     Inherits OblaTec.BusinessSuite.BusinessSuiteBase
 
-    <CallableAction(CallableActionMode.Default)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub RestoreFromRecycleBin()
        ' All four fields written on delete are reset together, so no trace of the delete remains.
        Silent = True
@@ -111,8 +111,8 @@ Public Class CaseBase
                 New Tools.PropertyChangeActionInfo("Case_Product_ID"),
                 New Tools.PropertyChangeActionInfo("Case_ProductVariant_ID"),
                 New Tools.PropertyChangeActionInfo(),
-                New Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ReplaceProperty),
-                New Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ReplaceProperty)
+                New Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                New Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None)
                 }
 
                 sharedactions.AddPropertyChangeActions(menuItemPropertyChange, ItemID, boi, propertiesToChange)
@@ -127,14 +127,14 @@ Public Class CaseBase
                 New Tools.PropertyChangeActionInfo("Case_Product_ID"),
                 New Tools.PropertyChangeActionInfo("Case_ProductVariant_ID"),
                 New Tools.PropertyChangeActionInfo(),
-                New Tools.PropertyChangeActionInfo("Case_AssignedTo_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandProperty),
-                New Tools.PropertyChangeActionInfo("Case_AssignedTo_Team_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandProperty),
+                New Tools.PropertyChangeActionInfo("Case_AssignedTo_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+                New Tools.PropertyChangeActionInfo("Case_AssignedTo_Team_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
                 New Tools.PropertyChangeActionInfo(),
-                New Tools.PropertyChangeActionInfo("Case_Type_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandProperty),
-                New Tools.PropertyChangeActionInfo("Case_Status_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandProperty),
+                New Tools.PropertyChangeActionInfo("Case_Type_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+                New Tools.PropertyChangeActionInfo("Case_Status_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
                 New Tools.PropertyChangeActionInfo(),
-                New Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ReplaceProperty),
-                New Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ReplaceProperty)
+                New Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                New Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None)
                 }
 
                 sharedactions.AddPropertyChangeActions(menuItemPropertyChange, ItemID, boi, propertiesToChange)
@@ -143,8 +143,8 @@ Public Class CaseBase
         If sharedactions.MenuItem.KeyExists("propertychangereduced") Then
             menuItemPropertyChange = sharedactions.MenuItem.Item("propertychangereduced")
             Dim propertiesToChange As Tools.PropertyChangeActionInfo() = {
-                New Tools.PropertyChangeActionInfo("Case_Reported_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ReplaceProperty),
-                New Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ReplaceProperty)
+                New Tools.PropertyChangeActionInfo("Case_Reported_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                New Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None)
             }
 
             sharedactions.AddPropertyChangeActions(menuItemPropertyChange, ItemID, boi, propertiesToChange)
@@ -244,7 +244,7 @@ Public Class CaseBase
 
         DeleteInfo.AdditionalDBScript.AddWriteMutation(CStr(ItemID), BOI.ID)
 
-        info = New ServerEventInfo(ServerEventEnum.ItemDeleted, ItemID, BOI.ID, BOI.Portal.User.ID, Long.MaxValue, String.Empty, String.Empty)
+        info = New ServerEventInfo(ServerEventEnum.DeleteEvent, ItemID, BOI.ID, BOI.Portal.User.ID, Long.MaxValue, String.Empty, String.Empty)
         info.DataDictionary = GetItemAssignmentEventDetailsOnDelete(BOI.Portal, ItemID, BOI.ID)
 
         BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, info)

@@ -83,8 +83,8 @@ Namespace Cases
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Product_ID"),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_ProductVariant_ID"),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet)
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache)
       }
           sharedactions.AddPropertyChangeActions(propertyChangeItem, ItemID, boi, multiSelectionInfos)
         Else
@@ -105,14 +105,14 @@ Namespace Cases
             New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Personnel_ID"),
             New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_AssignedTo_Personnel_ID"),
             New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Type_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
-            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Reported_Release_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
-            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Fixed_Release_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
+            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Type_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Reported_Release_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Fixed_Release_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Status_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Status_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet)
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache)
       }
           Else
             singleSelectionInfos = {
@@ -125,14 +125,14 @@ Namespace Cases
               New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Product_ID"),
               New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_ProductVariant_ID"),
               New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Type_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
-            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Reported_Release_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
-            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Fixed_Release_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
+            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Type_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Reported_Release_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+            New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Fixed_Release_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Status_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Status_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet)
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache)
       }
           End If
 

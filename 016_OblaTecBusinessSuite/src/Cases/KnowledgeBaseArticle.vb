@@ -33,13 +33,13 @@ Namespace Cases
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Product_ID"),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_ProductVariant_ID"),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_AssignedTo_Personnel_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_AssignedTo_Personnel_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Type_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Status_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.ComboLike),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Type_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Status_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet)
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache)
       }
           sharedactions.AddPropertyChangeActions(sharedactions.MenuItem.Item("propertychange"), ItemID, boi, multiSelectionInfos)
         Else
@@ -50,8 +50,8 @@ Namespace Cases
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Product_ID"),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_ProductVariant_ID"),
           New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet),
-          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.SpreadSheet)
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Priority_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+          New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Case_Flag_Dimension_ID", , OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache)
       }
           sharedactions.AddPropertyChangeActions(sharedactions.MenuItem.Item("propertychange"), ItemID, boi, singleSelectionInfos)
 

@@ -115,12 +115,12 @@ Public Class Question
 
             Dim propertyChangeMi As Tools.MenuItem = sharedactions.MenuItem.Item(PropertyChangeKey)
 
-            sharedactions.AddPropertyChangeActions(propertyChangeMi, ItemID, boi, New PropertyChangeActionInfo() {New PropertyChangeActionInfo("Question_Private", PropertyChangeActionInfo.ExpansionMode.Dimensioned),
+            sharedactions.AddPropertyChangeActions(propertyChangeMi, ItemID, boi, New PropertyChangeActionInfo() {New PropertyChangeActionInfo("Question_Private", PropertyChangeActionInfo.ExpansionMode.None),
                                                  New PropertyChangeActionInfo(),
                                                  New PropertyChangeActionInfo("Question_Status_Dimension_ID"),
                                                  New PropertyChangeActionInfo(),
-                                                 New PropertyChangeActionInfo("Question_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.All),
-                                                 New PropertyChangeActionInfo("Question_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.All)})
+                                                 New PropertyChangeActionInfo("Question_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+                                                 New PropertyChangeActionInfo("Question_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache)})
 
 
         End If

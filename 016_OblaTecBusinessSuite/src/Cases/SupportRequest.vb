@@ -148,7 +148,7 @@ Namespace Cases
 					If Me.ReadOnly Then
 						m_DeliveryNote = CType(OpenItem(deliveryNoteId, BusinessItem.OpenStyle.OpenReadonly), DeliveryNote)
 					Else
-						m_DeliveryNote = CType(OpenItem(deliveryNoteId, BusinessItem.OpenStyle.OpenNormal), DeliveryNote)
+						m_DeliveryNote = CType(OpenItem(deliveryNoteId, BusinessItem.OpenStyle.Normal), DeliveryNote)
 					End If
 
 					SetReadOnly()
@@ -157,20 +157,20 @@ Namespace Cases
 			End If
 			' These runtime values are filled in OnAfterOpen, UpdateAmountsFromDeliveryNote and
 			' the workflow code.
-			Properties.Add("Runtime_Case_WorkflowInstance_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
-			Properties.Add("Runtime_Case_WorkflowInstance_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True)
-			Properties.Add("Runtime_Case_WorkflowInstance_Status", BusinessProperty.BusinessPropertyDataTypeEnum.Status, True)
-			Properties.Add("Runtime_DeliveryNote_AmountTax", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
-			Properties.Add("Runtime_DeliveryNote_AmountBeforeTax", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
-			Properties.Add("Runtime_DeliveryNote_AmountTotal", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
-			Properties.Add("Runtime_DeliveryNote_WeightTotal", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
-			Properties.Add("Runtime_DeliveryNote_AmountRoundingDiff", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
-			Properties.Add("Runtime_DeliveryNote_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True)
+			Properties.Add("Runtime_Case_WorkflowInstance_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+			Properties.Add("Runtime_Case_WorkflowInstance_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+			Properties.Add("Runtime_Case_WorkflowInstance_Status", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+			Properties.Add("Runtime_DeliveryNote_AmountTax", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+			Properties.Add("Runtime_DeliveryNote_AmountBeforeTax", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+			Properties.Add("Runtime_DeliveryNote_AmountTotal", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+			Properties.Add("Runtime_DeliveryNote_WeightTotal", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+			Properties.Add("Runtime_DeliveryNote_AmountRoundingDiff", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+			Properties.Add("Runtime_DeliveryNote_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 
 			' Add menu to add show generated checklist
 			Menus.Add(ImportChecklistFromServicePlanMenuKey, "ChecklistFromServicePlan", "CrmCustomerServiceFacilityService", "")
 
-			With Properties.Add("Runtime_DeliveryNote_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True)
+			With Properties.Add("Runtime_DeliveryNote_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 				.BrowseGUID = Constants.Warehouse.Groups.Warehouses.Guid
 				' These mirror delivery-note fields. Changes reach the note through
 				' OnPropertyChanged, not through the case save.
@@ -181,17 +181,17 @@ Namespace Cases
 				End If
 			End With
 
-			With Properties.Add("Runtime_DeliveryNote_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True)
+			With Properties.Add("Runtime_DeliveryNote_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 				.BrowseGUID = Constants.Organization.Objects.Company.Guid
 				.MustNotSave = True
 			End With
 
-			With Properties.Add("Runtime_DeliveryNote_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True)
+			With Properties.Add("Runtime_DeliveryNote_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 				.BrowseGUID = Constants.Organization.Objects.CompanySite.Guid
 				.MustNotSave = True
 			End With
 
-			With Properties.Add("Runtime_DeliveryNote_Controlling_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True)
+			With Properties.Add("Runtime_DeliveryNote_Controlling_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 				.BrowseGUID = Constants.Organization.Objects.Employee.Guid
 				.MustNotSave = True
 			End With
@@ -671,7 +671,7 @@ WHERE MaintenanceObjectContract_MaintenanceObject_ID = {0} AND
 						End If
 					End If
 
-					If Host.BusinessItem().MsgBox(deletionPrompt, "BW2ItemDeleteTitle", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNoChoice) = MessageBoxButton.Yes Then
+					If Host.BusinessItem().MsgBox(deletionPrompt, "BW2ItemDeleteTitle", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo) = MessageBoxButton.Yes Then
 						Dim selectedIDs As Long() = tg.GetSelectedIDs
 						DeleteProductItems(selectedIDs)
 					End If
@@ -850,7 +850,7 @@ FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID = {m_Deliv
 			End If
 
 			If canEdit Then
-				Return m_DeliveryNote.OpenItem(itemId, Constants.Sales.Objects.ProductLine.Id, BusinessItem.OpenStyle.OpenNormal)
+				Return m_DeliveryNote.OpenItem(itemId, Constants.Sales.Objects.ProductLine.Id, BusinessItem.OpenStyle.Normal)
 			Else
 				Return m_DeliveryNote.OpenItem(itemId, Constants.Sales.Objects.ProductLine.Id, BusinessItem.OpenStyle.OpenReadonly)
 			End If
@@ -898,11 +898,11 @@ FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID = {m_Deliv
 			Dim editStatusId As Long = m_DeliveryNote.EditStatusId
 			Try
 				m_DeliveryNote.AutomaticPacking(proposal)
-				Portal.PostServerEvent(ServerEventEnum.ItemUpdated, ID, BusinessObject.ID)
+				Portal.PostServerEvent(ServerEventEnum.UpdateEvent, ID, BusinessObject.ID)
 				' Packing may close the note. It is reopened and the totals on the case are
 				' refreshed.
 				If m_DeliveryNote.IsClosed Then
-					m_DeliveryNote = CType(OpenItem(m_DeliveryNote.ID, OpenStyle.OpenNormal), DeliveryNote)
+					m_DeliveryNote = CType(OpenItem(m_DeliveryNote.ID, OpenStyle.Normal), DeliveryNote)
 					UpdateAmountsFromDeliveryNote()
 				End If
 				ShowInformation(Of IInteractive)("AutomaticPackingSuccessfull", "Prime")
@@ -936,7 +936,7 @@ FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID = {m_Deliv
 
 				End Try
 
-				Portal.PostServerEvent(ServerEventEnum.ItemUpdated, ID, BusinessObject.ID)
+				Portal.PostServerEvent(ServerEventEnum.UpdateEvent, ID, BusinessObject.ID)
 				ShowInformation(Of IInteractive)("AutomaticUnPackingSuccessfull", "Prime")
 			End If
 		End Sub
@@ -1069,7 +1069,7 @@ FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID = {m_Deliv
 				Using dbs As DBScript = Portal.CreateDBScript()
 					dbs.AddBeginTransaction()
 					dbs.AddCommitAllTransactionsOnExecute()
-					Portal.PostServerEvent(dbs, ServerEventEnum.ItemUpdated, ID, BusinessObject.ID,
+					Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, ID, BusinessObject.ID,
 										   Long.MaxValue, Long.MaxValue)
 					dbs.Execute()
 				End Using
@@ -1548,7 +1548,7 @@ AND WorkflowInstance_Status <> 2")
 			helper.CaptureSignatureWithPreview(Constants.CustomerServices.Registry.SupportRequestDefaulReport.ValueGuid, 600, 300)
 		End Sub
 
-		<CallableAction(CallableActionMode.ShowProgressBar)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub GenerateActivities(aci As BusinessObjects.ActionCallerInfo)
 
 			' An empty selection opens nothing.
@@ -1661,7 +1661,7 @@ AND WorkflowInstance_Status <> 2")
 						dbs.AddMark("Attempt to delete support request delivery note while it have remaining lines")
 
 
-						dbs.AddCheck(CheckType.EmptyResultSet, "SELECT 1 FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID=" & deliveryNoteId)
+						dbs.AddCheck(CheckType.Empty, "SELECT 1 FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID=" & deliveryNoteId)
 						' Clears the mark so that failures in later steps do not report the
 						' leftover-lines message.
 						dbs.AddMark("")
@@ -1674,7 +1674,7 @@ AND WorkflowInstance_Status <> 2")
 						dbs.AddWriteMutation(ID.ToString(), BusinessObject.ID)
 
 						' Posts server event to refresh the item in the browser.
-						Portal.PostServerEvent(dbs, ServerEventEnum.ItemUpdated, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue)
+						Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue)
 					End If
 					' Executes the delete info script. If the sales document delete cannot be performed the entire database
 					' script fails and serialization is reinstated by the transaction
@@ -1732,7 +1732,7 @@ AND WorkflowInstance_Status <> 2")
 
 			' ReSharper disable once LocalVariableHidesMember
 			Dim guid As String = helper.CreateDeliveryNoteInteractive()
-			m_DeliveryNote = DirectCast(OpenItem(guid, BusinessItem.OpenStyle.OpenNew), DeliveryNote)
+			m_DeliveryNote = DirectCast(OpenItem(guid, BusinessItem.OpenStyle.Normal), DeliveryNote)
 			Properties("Runtime_DeliveryNote_Warehouse_ID").UserValidationRuleSQL = "Warehouse_CompanySite_ID=" & m_DeliveryNote.Properties("SalesDocument_CompanySite_ID").ValueAsInt64
 			SetReadOnly()
 			m_DeliveryNoteJustCreated = False
@@ -1763,7 +1763,7 @@ AND WorkflowInstance_Status <> 2")
 			' state.
 			If ItemID = ID AndAlso Not IsClosed AndAlso (m_DeliveryNote IsNot Nothing) Then
 				m_DeliveryNote.Close()
-				m_DeliveryNote = CType(OpenItem(HiddenDeliveryNoteId, OpenStyle.OpenNormal), DeliveryNote)
+				m_DeliveryNote = CType(OpenItem(HiddenDeliveryNoteId, OpenStyle.Normal), DeliveryNote)
 				SetReadOnly()
 			End If
 		End Sub

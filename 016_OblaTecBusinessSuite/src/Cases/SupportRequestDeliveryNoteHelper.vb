@@ -203,7 +203,7 @@ WHERE CompanySite_Active = 1 AND Company_Active = 1")
                 ' has no ID before it is saved.
                 dbs.AddSQL("UPDATE terpCases SET Case_DeliveryNote_SalesDocument_ID=" & OblaTec.BW2Browser.BusinessObjects.ResolveID.GetResolverString(dbs, deliveryNote.GUID) & " WHERE Case_ID=" & supportRequestBi.ID)
                 dbs.AddWriteMutation(supportRequestBi.ID.ToString, supportRequestBi.BusinessObject.ID)
-                portal.PostServerEvent(dbs, OblaTec.BW2Global.ServerEventEnum.ItemUpdatedByUser, supportRequestBi.ID, supportRequestBi.BusinessObject.ID, portal.User.ID, Long.MaxValue, "", "")
+                portal.PostServerEvent(dbs, OblaTec.BW2Global.ServerEventEnum.UpdateEvent, supportRequestBi.ID, supportRequestBi.BusinessObject.ID, portal.User.ID, Long.MaxValue, "", "")
                 dbs.Execute
             End Using
 

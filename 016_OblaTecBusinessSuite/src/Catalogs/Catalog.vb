@@ -40,7 +40,7 @@ Namespace Catalogs
                             ' Marks the event as handled and opens the row's item in a new window.
                             e.Handled = True
                             With DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid)
-                                OpenItem(CLng(.InnerTable.GetValue(.IDColumn)), CLng(.InnerTable.GetValue(.BOIDColumn)), BusinessItem.OpenStyle.NewWindow).Show()
+                                OpenItem(CLng(.InnerTable.GetValue(.IDColumn)), CLng(.InnerTable.GetValue(.BOIDColumn)), BusinessItem.OpenStyle.Normal).Show()
                             End With
                     End Select
 
@@ -156,7 +156,7 @@ Namespace Catalogs
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub CopyCatalog()
 
             Try
@@ -193,7 +193,7 @@ Namespace Catalogs
 
                     NewElementsHash.Add(CLng(ElementTable.GetValue(i, "CatalogStructure_ID")), NewElement.GUID)
 
-                    Dim Element As BusinessItem = OpenItem(CLng(ElementTable.GetValue(i, "CatalogStructure_ID")), BusinessItem.OpenStyle.Edit, Nothing)
+                    Dim Element As BusinessItem = OpenItem(CLng(ElementTable.GetValue(i, "CatalogStructure_ID")), BusinessItem.OpenStyle.OpenForWrite, Nothing)
                     DirectCast(Element, CatalogElement).CopyTo(NewElement, ElementType, CLng(Element.Properties("CatalogStructure_Item_ID").Value))
                     Element.Close()
 
@@ -274,7 +274,7 @@ Namespace Catalogs
             End Try
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub DeleteCatalog()
             If MsgBox("AskDeleteCatalog", "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Question, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.YesNo, Nothing, "") <> OblaTec.BW2Browser.Forms.MessageBoxButton.Cancel Then
 
@@ -370,7 +370,7 @@ Namespace Catalogs
             UpdateProgressBar(100, "")
         End Function
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub InsertStructureFromProduct()
 
             Try
@@ -540,18 +540,18 @@ Namespace Catalogs
             End Try
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub PrintCatalog()
             ExportEngine.ExportCatalog(Me, ExportEngine.ExportType.Print, Dialog.DialogBase.Range.All, True)
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub ExportCatalogForWeb()
             ExportEngine.ExportCatalog(Me, ExportEngine.ExportType.Web, Dialog.DialogBase.Range.All, True)
         End Sub
 
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub ExportCatalogForCD()
             ExportEngine.ExportCatalog(Me, ExportEngine.ExportType.CD, Dialog.DialogBase.Range.All, True)
         End Sub
@@ -643,7 +643,7 @@ Namespace Catalogs
                             Dim ExportTemplateName = CStr(ExportTemplates.GetValue(i, "Document_Name"))
                             Dim ExportTemplateID = CStr(ExportTemplates.GetValue(i, "Document_ID"))
 
-                            sharedactions.AddActionToMenu(PreviewItem, "invokepreview:" & CInt(ExportType) & ":" & ExportTemplateID, (ExportTemplateName), "document", "", Nothing, ActionInfo.ActionShowInToolbar.Never, ActionInfo.ControlActionAvailability.Always)
+                            sharedactions.AddActionToMenu(PreviewItem, "invokepreview:" & CInt(ExportType) & ":" & ExportTemplateID, (ExportTemplateName), "document", "", Nothing, ActionInfo.ActionShowInToolbar.No, ActionInfo.ControlActionAvailability.All)
                         Next
                     End If
                 End If

@@ -375,7 +375,7 @@ Namespace Catalogs
                 Try
                     ' Opens the catalog of the grid's current row. The Finally closes it even when
                     ' the cast to Catalog or the delete throws.
-                    catalogItem = MyBase.OpenItem(CLng(DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid).InnerTable.GetValue("Catalog_ID")), OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Open, Nothing)
+                    catalogItem = MyBase.OpenItem(CLng(DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid).InnerTable.GetValue("Catalog_ID")), OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal, Nothing)
                     DirectCast(catalogItem, Catalog).DeleteCatalog()
                 Finally
                     If catalogItem Is Nothing = False Then

@@ -34,7 +34,7 @@ Public Class CommentBase
                     strValues = "UPDATE terpComments SET Comment_RecycleBin=1,Comment_RecycleBinDate=getdate(),Comment_RecycleBin_User_ID=" & BOI.Portal.User.ID & " WHERE Comment_ID=" & ItemID
                     DeleteInfo.AdditionalDBScript.AddSQL(strValues)
                     DeleteInfo.AdditionalDBScript.AddWriteMutation(ItemID, BOI.ID)
-                    BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, BW2Global.ServerEventEnum.DeleteItem, ItemID, BOI.ID, BOI.Portal.User.ID, Int64.MaxValue, "", "")
+                    BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, BW2Global.ServerEventEnum.DeleteEvent, ItemID, BOI.ID, BOI.Portal.User.ID, Int64.MaxValue, "", "")
                 End If
             End If
         End If
@@ -100,7 +100,7 @@ Public Class CommentBase
         End If
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.RecycleBin)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub RestoreFromRecycleBin()
         Me.Silent = True
         ' This reverses the UPDATE written by OnDeleteItem.
@@ -109,7 +109,7 @@ Public Class CommentBase
         Me.Properties("Comment_RecycleBin_User_ID").Value = Nothing
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.Always)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Overridable Sub Reply()
         ' The save comes first so that a new comment has a nonzero ID before the reply links to it
         ' as its parent.

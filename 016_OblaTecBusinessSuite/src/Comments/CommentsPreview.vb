@@ -15,7 +15,7 @@ Public Class CommentsPreview
         MyBase.OnCreate()
         ' This holds the item whose comments are listed (0 by default). New comments created from
         ' the grid are attached to it.
-        Me.Properties.Add("Runtime_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.[Long], True, BW2Browser.Infos.PropertyInfo.ContentType.Object, 0)
+        Me.Properties.Add("Runtime_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
         Me.m_IgnoreItemRead = True
     End Sub
 

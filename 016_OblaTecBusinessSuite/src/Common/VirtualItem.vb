@@ -63,10 +63,10 @@ Namespace Common
             If BOID = 0 Then
                 For i As Integer = 0 To table.Columns.Count - 1
                     If Not Me.Properties.Exists(table.Columns(i).Name) Then
-                        Me.Properties.Add(table.Columns(i).Name, OblaTec.BW2Browser.BusinessObjects.BusinessProperties.GetPropertyDatatype(table.Columns(i).DataType), True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0)
+                        Me.Properties.Add(table.Columns(i).Name, OblaTec.BW2Browser.BusinessObjects.BusinessProperties.GetPropertyDatatype(table.Columns(i).DataType), True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
                     End If
 
-                    If table.Columns(i).DataType = OblaTec.BW2Global.DataTypeEnum.BW2Text Then
+                    If table.Columns(i).DataType = OblaTec.BW2Global.DataTypeEnum.tString Then
                         Me.Properties(table.Columns(i).Name).Value = Trim(table.GetValue(0, i))
                     Else
                         Me.Properties(table.Columns(i).Name).Value = table.GetValue(0, i)

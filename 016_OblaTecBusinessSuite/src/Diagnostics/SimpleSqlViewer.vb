@@ -10,8 +10,8 @@ Namespace Diagnostics
     
     Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
-			Properties.Add("Runtime_SqlQuery", BusinessProperty.BusinessPropertyDataTypeEnum.Unicode_Text, True, PropertyInfo.ContentType.InternalBusinessPropertyContentType, 0)
-			Properties.Add("Runtime_Table", BusinessProperty.BusinessPropertyDataTypeEnum.Unicode_Text, True, PropertyInfo.ContentType.InternalBusinessPropertyContentType, 0)
+			Properties.Add("Runtime_SqlQuery", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Runtime_Table", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 		End Sub
 
 		Protected Overrides Sub OnControlEvent(sender As BW2Browser.Forms.Control, e As BW2Browser.Forms.ControlEventArg)

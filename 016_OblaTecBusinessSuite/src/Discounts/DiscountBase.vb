@@ -64,12 +64,12 @@ Namespace Discounts
 			End Select
 		End Sub
 
-		<CallableAction(CallableActionMode.SelectedItem)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub SetValidFrom(aci As ActionCallerInfo)
 			SetValidDate(aci, "Discount_ValidFrom")
 		End Sub
 
-		<CallableAction(CallableActionMode.SelectedItem)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub SetValidTo(aci As ActionCallerInfo)
 			SetValidDate(aci, "Discount_ValidUntil")
 		End Sub
@@ -82,7 +82,7 @@ Namespace Discounts
 					For Each itemID In aci.RelatedItemIDRange
 						Dim revenue As BusinessItem
 						Try
-							revenue = bi.Portal.OpenItem(itemID, BusinessItem.OpenStyle.Close, Nothing)
+							revenue = bi.Portal.OpenItem(itemID, BusinessItem.OpenStyle.Normal, Nothing)
 							revenue.Properties(propertyName).ManagedValue = d
 							revenue.SaveAndClose()
 						Finally

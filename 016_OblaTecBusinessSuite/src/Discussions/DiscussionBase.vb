@@ -46,7 +46,7 @@ Namespace Discussions
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.AlwaysEnabled)> Public Overridable Sub Reply()
+		<CallableAction(CallableActionMode.None)> Public Overridable Sub Reply()
 			' Saved first so this discussion has an ID for the reply to reference.
 			Save()
 			Dim item As BusinessItem = CreateItem(BusinessObject.GUID, False)
@@ -84,7 +84,7 @@ Namespace Discussions
 			item.Properties("Discussion_Subject").Value = ""
 		End Sub
 
-		<CallableAction(CallableActionMode.AlwaysEnabled)> Public Overridable Sub MarkComplete()
+		<CallableAction(CallableActionMode.None)> Public Overridable Sub MarkComplete()
 			' Sets the status to a fixed dimension ID and marks the item read.
 			Properties("Discussion_Status_Dimension_ID").Value = "a616f2d0-b90a-406b-9645-09b65e7a6135"
 			ItemRead = True
@@ -118,7 +118,7 @@ Namespace Discussions
 				dbs.AddSelect("subdiscussions", "SELECT Discussion_ID, Discussion_BOID FROM terpDiscussions WHERE Discussion_Root_Discussion_ID = " & ID)
 				dbs.AddWriteMutationsForEach("[{ForEach.ResultSet.subdiscussions.Discussion_ID}]", BusinessObject.ID)
 
-				Portal.PostServerEvent(dbs, ServerEventEnum.Changed, "[{ForEach.ResultSet.subdiscussions.Discussion_ID}]", "[{ForEachOther.Discussion_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
+				Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.subdiscussions.Discussion_ID}]", "[{ForEachOther.Discussion_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
 
 			End If
 		End Sub

@@ -51,7 +51,7 @@ Namespace Documents
         ''' <summary>
         ''' Copies the documents of the selected source documents into a chosen folder and marks them as archived
         ''' </summary>
-        <CallableAction(CallableActionMode.AvailableOnSearchResults)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ArchiveDocuments(ByVal aci As ActionCallerInfo)
             ' Any exception stops the whole loop. Items already handled stay copied and marked
             ' archived, and later items are not touched. The error is logged and shown once.
@@ -66,7 +66,7 @@ Namespace Documents
 
                 Dim relatedItems() = aci.RelatedItemIDRange
                 For Each itemID As Int64 In relatedItems
-                    Dim documentManagementItem As AccountingSourceDocument = Portal.CurrentInstance.OpenItem(itemID, Constants.DocumentManagement.Objects.AccountingSourceDocument.Id, BusinessItem.OpenStyle.OpenExclusive)
+                    Dim documentManagementItem As AccountingSourceDocument = Portal.CurrentInstance.OpenItem(itemID, Constants.DocumentManagement.Objects.AccountingSourceDocument.Id, BusinessItem.OpenStyle.OpenForWrite)
                     Try
                         ' Index 0 gives the name with no counter. While that file exists, _1, _2
                         ' and so on are tried, so existing files in the folder are never
@@ -110,7 +110,7 @@ Namespace Documents
                 Next
             Catch ex As Exception
                 Portal.CurrentInstance.Trace.Log(ex)
-                Portal.CurrentInstance.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.AOK, MessageBoxButtonStyle.OK)
+                Portal.CurrentInstance.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly)
             End Try
         End Sub
 
@@ -124,7 +124,7 @@ Namespace Documents
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Properties.Add("AccountingSourceDocument_Item_BusinessObject_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyTypeText, True)
+            Properties.Add("AccountingSourceDocument_Item_BusinessObject_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
             ' Only existing records look up the GUID, and a failed lookup is ignored so the item
             ' still opens.
@@ -141,7 +141,7 @@ Namespace Documents
         ''' <summary>
         ''' View the Document
         ''' </summary>
-        <CallableAction(CallableActionMode.AvailableOnProperties)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub ViewDocument()
             Dim DocumentID As Int64 = Properties("AccountingSourceDocument_Document_ID").ValueAsInt64
             ' A non-zero ID counts as True. With no linked document nothing opens.

@@ -98,7 +98,7 @@ Public Class DocumentBase
 			Dim Fields As IDictionary = New Dictionary(Of String, Object)(StringComparer.InvariantCultureIgnoreCase)
 
 			Fields("Filename") = fullfilename
-			If (Me.MsgBox("BlockedFileAccessRequest", "FileAccess", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKCancelDefaultCancel, Fields, "ContinueAnyway;Cancel") = MessageBoxButton.Cancel) Then
+			If (Me.MsgBox("BlockedFileAccessRequest", "FileAccess", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OkCancel_DefaultCancel, Fields, "ContinueAnyway;Cancel") = MessageBoxButton.Cancel) Then
 				Dim innerException As New BW2SecurityException(Me.GetCaptionByKey("FileAccessBlockedFor"))
 				innerException.TranslationItem("Filename") = fullfilename
 				Throw New OblaTec.BW2Browser.BusinessObjects.BW2CancelledException(Me.GetCaptionByKey("UserDeniedAccess"), innerException)
@@ -106,7 +106,7 @@ Public Class DocumentBase
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Sub SetSecurity()
 		Dim OwnerID As Int64 = Properties("Document_Personnel_ID").ValueAsInt64
 
@@ -180,7 +180,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Return (Me.Portal.User.IsAdmin OrElse ownerId = Me.Portal.User.ID)
 	End Function
 
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub SaveCopyAs()
 		Dim fullfilename As String = ""
 
@@ -214,12 +214,12 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' <summary>
 	''' Checkout document and change state
 	''' </summary>
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub CheckOut()
 		Try
 			Me.CheckAccess(Me.DisplayFilename)
 		Catch ex As Exception When Me.Application.Interactive AndAlso (Me.Silent = False) AndAlso (Me.SuppressSubRequests = False)
-			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 			Exit Sub
 		End Try
@@ -227,12 +227,12 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Try
 			Me.CheckWriteAccess()
 		Catch ex As Exception When Me.Application.Interactive AndAlso (Me.Silent = False) AndAlso (Me.SuppressSubRequests = False)
-			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 			Exit Sub
 		End Try
 		If (IsSerialLetter() AndAlso IsSerialLetterDocumentOpened()) Then
-			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			Exit Sub
 		End If
 		' The lock fields are set in memory first. They are saved only after the download
@@ -308,10 +308,10 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' <summary>
 	''' perform the actual user choice, and can also be used if no user choice is requested
 	''' </summary>
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub EditDocument()
 		If (IsSerialLetter() AndAlso IsSerialLetterDocumentOpened()) Then
-			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			Exit Sub
 		End If
 
@@ -328,7 +328,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			' through to the "LockedOnOtherMachine" message.
 			If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 				If Not File.Exists(GetLocalCheckoutFileName()) Then
-					Me.MsgBox("NoLocalDocumentAvailable", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+					Me.MsgBox("NoLocalDocumentAvailable", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 					Exit Sub
 				End If
 
@@ -356,27 +356,27 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				End If
 			Else
 				If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID) Then
-					Me.MsgBox("LockedOnOtherMachine", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+					Me.MsgBox("LockedOnOtherMachine", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 					Exit Sub
 				Else
 					Dim Fields As IDictionary = New Dictionary(Of String, Object)(StringComparer.InvariantCultureIgnoreCase)
 
 					Fields("UserName") = Portal.Cache.GetItemTextMedium(CLng(Properties("Document_Lock_User_ID").Value))
-					Me.MsgBox("LockedByOtherUser", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Fields, "")
+					Me.MsgBox("LockedByOtherUser", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Fields, "")
 				End If
 			End If
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.m_readonly)>
+	<CallableAction(CallableActionMode.OpenReadOnly)>
 	Public Overridable Sub PrintDocument()
 		WriteDocumentProtocol(DocumentActionType.Print)
 
 		OpenDocument(Me.GetDocumentCopy(), "print")
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub RestoreFromArchive()
 		' Restoring is queued as a background job instead of being done here. Nothing happens when
 		' the document is not archived.
@@ -398,7 +398,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.m_order)>
+	<CallableAction(CallableActionMode.SharedAction)>
 	Public Shared Sub ArchiveDocuments(aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
 		If aci.RelatedItemIDRange.Length > 0 Then
 			' Show warning msg
@@ -434,12 +434,12 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' <summary>
 	''' Checkin document and release the lock
 	''' </summary>
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub CheckIn()
 		' Check-in needs the lock by this user on this machine, plus the checked-out file on disk.
 		If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 			If Not File.Exists(GetLocalCheckoutFileName()) Then
-				Me.MsgBox("NoLocalDocumentAvailable", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+				Me.MsgBox("NoLocalDocumentAvailable", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				Exit Sub
 			End If
 			Try
@@ -453,18 +453,18 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			End Try
 		Else
 			If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID) Then
-				Me.MsgBox("LockedOnOtherMachine", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+				Me.MsgBox("LockedOnOtherMachine", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			Else
 				Dim Fields As IDictionary = New Dictionary(Of String, Object)(StringComparer.InvariantCultureIgnoreCase)
 
 				Fields("UserName") = Portal.Cache.GetItemTextMedium(CLng(Properties("Document_Lock_User_ID").Value))
-				Me.MsgBox("LockedByOtherUser", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Fields, "")
+				Me.MsgBox("LockedByOtherUser", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Fields, "")
 			End If
 		End If
 
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub UndoCheckOut()
 		If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 		Else
@@ -485,7 +485,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			End If
 		End If
 
-		Dim result As MessageBoxButton = Me.MsgBox("UndoCheckOutConfirmationQuestion", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.OKCancelDefaultCancel, Nothing, "")
+		Dim result As MessageBoxButton = Me.MsgBox("UndoCheckOutConfirmationQuestion", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.OkCancel_DefaultCancel, Nothing, "")
 
 		If (result = MessageBoxButton.OK) Then
 			SetReadWrite()
@@ -518,7 +518,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub CheckInAndContinue()
 		Try
 			PutFile(False)
@@ -527,14 +527,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub CopyDocument()
 		WriteDocumentProtocol(DocumentActionType.Duplicate)
 		Dim docItemId = documentService.Value.CopyDocument(Me)
-		Me.OpenItem(docItemId.Guid, BusinessItem.OpenStyle.Default).Show()
+		Me.OpenItem(docItemId.Guid, BusinessItem.OpenStyle.Normal).Show()
 	End Sub
 
-	<CallableAction(CallableActionMode.m_order)>
+	<CallableAction(CallableActionMode.SharedAction)>
 	Public Shared Sub SendToEmailRecipient(aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
 		Dim emailItem As BusinessItem = Nothing
 		Try
@@ -550,7 +550,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				dbs.AddBeginTransaction()
 				dbs.AddCommitAllTransactionsOnExecute()
 				For Each documentId In aci.RelatedItemIDRange
-					Using doc As FileDocument = CType(OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(documentId, BusinessItem.OpenStyle.Hidden, Nothing), FileDocument)
+					Using doc As FileDocument = CType(OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(documentId, BusinessItem.OpenStyle.Normal, Nothing), FileDocument)
 						Dim protocolitem = New DocumentProtocol With {.DocumentId = doc.ID, .DocumentActionType = DocumentActionType.SendToEmail, .UserId = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, .IsAccountingSourceDocument = doc.IsAccountingSourceDocument, .IsAttachment = doc.IsAttachment}
 						' The protocol entry is not written through dbs.
 						protocolLogService.SaveLog(protocolitem)
@@ -575,7 +575,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	<CallableAction(CallableActionMode.m_hidden)>
+	<CallableAction(CallableActionMode.None)>
 	Public Sub UpdateThumbnail()
 		If (ImageHelper.IsImageFileExtension(Me.Extension)) Then
 			TrySetThumbnail(GetBytes())
@@ -620,7 +620,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			End If
 
 		End If
-		Properties.Add("Document_AttachmentOf_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.dtpArray, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.cttArray, 0)
+		Properties.Add("Document_AttachmentOf_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tArrayOfLong, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
 		MyBase.OnCreate()
 
 		If (Me.ID = 0) Then
@@ -859,7 +859,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End If
 
 		If (Me.ID <> 0 AndAlso Properties("Document_Lock_User_ID").HasChanged) Then
-			Me.PostServerEvent(dbs, ServerEventEnum.evsClientLockChanged, Long.MaxValue, Long.MaxValue, "")
+			Me.PostServerEvent(dbs, ServerEventEnum.LockEvent, Long.MaxValue, Long.MaxValue, "")
 		End If
 
 		If (Portal.User.IsAPIUser) Then
@@ -931,7 +931,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Dim t As Table = GetTable("SELECT DocumentLink_Item_ID, Item_BOID FROM terpDocumentsLinks, tbw2Items WHERE Item_ID=DocumentLink_Item_ID AND DocumentLink_Document_ID=" & ID)
 
 			For loopCount As Integer = 0 To t.RowCount - 1
-				Portal.PostServerEvent(dbs, ServerEventEnum.evsClientMutation, CLng(t.GetValue(loopCount, 0)), CLng(t.GetValue(loopCount, 1)), Long.MaxValue, Long.MaxValue, "", "")
+				Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, CLng(t.GetValue(loopCount, 0)), CLng(t.GetValue(loopCount, 1)), Long.MaxValue, Long.MaxValue, "", "")
 			Next
 		End If
 	End Sub
@@ -1048,7 +1048,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		DeleteInfo.AdditionalDBScript.AddSelect("HCE", "SELECT Document_Item_ID FROM terpDocuments WHERE Document_ID=" & ItemID & " AND Document_ProjectAccount_ID IS NOT NULL")
 		DeleteInfo.AdditionalDBScript.AddIf(DBCondition.XIsTrue, "HCE")
 
-		BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.evsClientDeleted, "[{ResultSet.HCE.Document_Item_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
+		BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.DeleteEvent, "[{ResultSet.HCE.Document_Item_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
 		DeleteInfo.AdditionalDBScript.AddEndIf()
 
 		If CLng(DeleteInfo.CustomItem("Attachment(" & ItemID & ").Parent_Item_ID")) <> 0 Then
@@ -1076,7 +1076,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Dim origTable As Table = t(0)
 
 		If (ItemID <> 0 AndAlso CLng(origTable.GetValue("Document_Lock_User_ID")) <> 0) Then
-			DeleteInfo.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.evsClientLockChanged, ItemID, BOI.ID, DeleteInfo.Portal.User.ID, Long.MaxValue, "", "")
+			DeleteInfo.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.LockEvent, ItemID, BOI.ID, DeleteInfo.Portal.User.ID, Long.MaxValue, "", "")
 		End If
 
 		Dim IsAttachment As Boolean = CBool(t(0).GetValue(0, "Document_IsAttachment"))
@@ -1088,7 +1088,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			DeleteInfo.AddSQL("UPDATE terpDocuments SET Document_RecycleBin=1,Document_RecycleBinDate=getdate(),Document_RecycleBin_User_ID=" & BOI.Portal.User.ID & ",Document_Lock_User_ID=NULL,Document_Lock_Computer=NULL,Document_Lock_Date=NULL WHERE Document_ID=" & ItemID)
 			'Add mutation
 			DeleteInfo.AdditionalDBScript.AddWriteMutation(CStr(ItemID), BOI.ID)
-			DeleteInfo.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.evsClientMutation, ItemID, BOI.ID, DeleteInfo.Portal.User.ID, Long.MaxValue, "", "")
+			DeleteInfo.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.UpdateEvent, ItemID, BOI.ID, DeleteInfo.Portal.User.ID, Long.MaxValue, "", "")
 			DeleteInfo.DeleteLater(ItemID, BOI.ID)
 		Else
 			' Archived documents also queue a job to remove the archive copy.
@@ -1119,20 +1119,20 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				If (CLng(sharedactions.GetValueFromSource(ItemID, "Document_Personnel_ID")) = boi.Portal.User.ID OrElse boi.Portal.User.IsAdmin) Then
 					Dim PropertyChangeInfos() As OblaTec.BW2Browser.Tools.PropertyChangeActionInfo =
 					  {
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.etmCurrentUserGroupsFirst, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
 						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.DimensionsOnly, False),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.DimensionsOnly, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension, False),
 						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Text, False)}
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False)}
 					sharedactions.AddPropertyChangeActions(mi, ItemID, boi, PropertyChangeInfos)
 				Else
 					Dim PropertyChangeInfos() As OblaTec.BW2Browser.Tools.PropertyChangeActionInfo =
 					  {
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.DimensionsOnly, False),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.DimensionsOnly, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension, False),
 						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Text, False)}
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False)}
 					sharedactions.AddPropertyChangeActions(mi, ItemID, boi, PropertyChangeInfos)
 				End If
 			End If
@@ -1215,7 +1215,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	Public Overrides Sub InvokeDefaultAction()
 		If (IsSerialLetter() AndAlso IsSerialLetterDocumentOpened()) Then
-			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			Exit Sub
 		End If
 		If (Me.IsArchived) Then
@@ -1409,7 +1409,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Try
 			CheckWriteAccess()
 		Catch ex As Exception When Me.Application.Interactive AndAlso (Me.Silent = False) AndAlso (Me.SuppressSubRequests = False)
-			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 			Exit Sub
 		End Try
@@ -1420,7 +1420,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Properties("Document_Lock_Date").Value = Date.Now
 		Properties("Document_Lock_Computer").Value = System.Environment.MachineName
 	End Sub
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub OpenDocumentCopy() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.OpenDocumentCopy
 		CheckAccess(Me.DisplayFilename)
 		Me.OpenDocument(Me.GetDocumentCopy(), "open")
@@ -1608,11 +1608,11 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 					Shell("Explorer.exe /e,/root,""" & p.StartInfo.WorkingDirectory & """,/select,""" & p.StartInfo.FileName & """", AppWinStyle.NormalFocus, False, -1)
 				End Try
 			Else
-				Me.MsgBox(ex.Message & vbNewLine & ex.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+				Me.MsgBox(ex.Message & vbNewLine & ex.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			End If
 
 		Catch ex As Exception
-			Me.MsgBox(ex.Message & vbNewLine & ex.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ex.Message & vbNewLine & ex.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 		End Try
 	End Sub
@@ -1996,7 +1996,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Sub
 #End Region
 
-	<CallableAction(CallableActionMode.m_readonly)>
+	<CallableAction(CallableActionMode.OpenReadOnly)>
 	Public Overridable Function GetDocumentVersionCopy(version As DocumentVersion) As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetDocumentVersionCopy
 		Dim path As String = version.Path
 
@@ -2026,11 +2026,11 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Return copyFilename
 	End Function
 
-	<CallableAction(CallableActionMode.m_readonly)>
+	<CallableAction(CallableActionMode.OpenReadOnly)>
 	Public Overridable Sub OpenDocumentVersionCopy(version As DocumentVersion)
 		OpenDocument(GetDocumentVersionCopy(version), "open")
 	End Sub
-	<CallableAction(CallableActionMode.m_readonly)>
+	<CallableAction(CallableActionMode.OpenReadOnly)>
 	Public Overridable Sub PrintDocumentVersion(version As DocumentVersion)
 		OpenDocument(GetDocumentVersionCopy(version), "print")
 
@@ -2595,9 +2595,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Next
 			If updateSQLneeded Then
 				If boi.AllowServerEventsCreateUpdateDelete Then
-					Portal.PostServerEvent(dbs, ServerEventEnum.evsClientMutation, ParentID, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
+					Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, ParentID, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
 				Else
-					Portal.PostLocalServerEvent(dbs, ServerEventEnum.evsClientMutation, ParentID, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
+					Portal.PostLocalServerEvent(dbs, ServerEventEnum.UpdateEvent, ParentID, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
 				End If
 			End If
 		End If
@@ -2740,7 +2740,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 		End If
 		If (ErrorText <> "") Then
-			BItem.MsgBox(ErrorText, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			BItem.MsgBox(ErrorText, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			' On any error the original path is returned with its read-only flag cleared, so the
 			' caller still gets a usable file.
 			filename = FileCopyPath
@@ -2848,7 +2848,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Portal.Trace.LogTiming(Format(t2, "HH:mm:ss.ffff") & " ...... word document created", CInt(t2.Subtract(t1).TotalMilliseconds))
 		End If
 		If (ErrorText <> "") Then
-			Me.MsgBox(ErrorText, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ErrorText, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 		End If
 
 	End Sub
@@ -2879,7 +2879,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Properties("Document_SerialLetter_Data").ManagedValue = serialLetterDocumentService.Value.GetCreatedDocumentInfosAsync(Me.ID, GetLocalCheckoutFileName()).GetAwaiter().GetResult()
 	End Sub
 
-	<CallableAction(CallableActionMode.m_asynchronous)>
+	<CallableAction(CallableActionMode.None)>
 	Public Async Function RefreshSerialLetterData() As System.Threading.Tasks.Task
 		Properties("Document_SerialLetter_Data").ManagedValue = Nothing
 		Properties("Document_SerialLetter_Data").ManagedValue = Await serialLetterDocumentService.Value.RefreshSerialLetterDataAsync(Me.ID, GetLocalCheckoutFileName())
@@ -3036,7 +3036,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				' Items in the recycle bin offer only the restore action.
 				If (CBool(sharedactions.GetValueFromSource(ItemID, "Document_RecycleBin"))) Then
 					sharedactions.MenuItem.Clear()
-					sharedactions.AddActionToMenu(sharedactions.MenuItem, "RestoreFromRecycleBin", "RestoreFromRecycleBin", "RestoreFromRecycleBin", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.None, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.Always)
+					sharedactions.AddActionToMenu(sharedactions.MenuItem, "RestoreFromRecycleBin", "RestoreFromRecycleBin", "RestoreFromRecycleBin", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.No, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.All)
 					Exit Sub
 				End If
 

@@ -18,7 +18,7 @@ Public Class SecuritySetting
     Dim securitySettings As New List(Of Nortavex.Business.CRM.Documents.ItemSecuritySetting)
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
-        With Properties.Add("Runtime_Private_Dimension_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True)
+        With Properties.Add("Runtime_Private_Dimension_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
             .BrowseGUID = "2eef78da-605a-4e5a-b8cd-79aa0adc52bf"
             .Value = "02a9ff71-9dc4-429b-a899-a9bb69e2b77e"
             .RequiresValue = True
@@ -28,8 +28,8 @@ Public Class SecuritySetting
                 .UserValidationRuleSQL = "Dimension_ID <> " & Portal.GetItemIDbyGUID("48302ece-4264-4684-8d90-49e6558b5be6")
             End If
         End With
-        Properties.Add("Runtime_CanWrite", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True)
-        Properties.Add("Runtime_CanDelete", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True)
+        Properties.Add("Runtime_CanWrite", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
+        Properties.Add("Runtime_CanDelete", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
         Menus.Add("ApplySecuritySettings", "ApplySecuritySettings", "disk", "")
 
     End Sub

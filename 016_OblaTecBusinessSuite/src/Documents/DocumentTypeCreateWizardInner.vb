@@ -40,38 +40,38 @@ Namespace Documents
         Protected Overrides Sub OnCreate()
             Dim templateSecuritySettings As DocumentSecuritySettings = documentService.GetNewDocumentDefaultSecuritySettings()
 
-            With Properties.Add("Runtime_Name", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String)
+            With Properties.Add("Runtime_Name", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
                 .RequiresValue = True
             End With
-            Properties.Add("Runtime_Type", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String)
-            Properties.Add("Runtime_UploadFile", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String)
-            With Properties.Add("Runtime_DocumentType_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item)
+            Properties.Add("Runtime_Type", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("Runtime_UploadFile", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            With Properties.Add("Runtime_DocumentType_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                 .BrowseGUID = "7550dc3b-eef7-4978-bfe9-05de651354c9"
                 ' Only active document types whose template document exists outside the recycle
                 ' bin.
                 .UserValidationRuleSQL = "DocumentType_Active=1 AND DocumentType_Template_Document_ID IS NOT NULL AND NOT EXISTS (SELECT Document_ID FROM terpDocuments WHERE Document_ID=DocumentType_Template_Document_ID AND Document_RecycleBin=1)"
             End With
-            Properties.Add("Runtime_Account_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item).BrowseGUID = "995837f1-b13f-4010-aef1-85d6b56b8797"
-            Properties.Add("Runtime_AccountContact_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item).BrowseGUID = "d21c2edb-6e2e-4e0a-a58a-9ef5ab80b4ab"
-            Properties.Add("Runtime_PersonnelContact_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item).BrowseGUID = "7316f2e8-b2ae-41df-a657-053080a3f79d"
-            With Properties.Add("Runtime_AssignedTo_Personnel_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item)
+            Properties.Add("Runtime_Account_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID).BrowseGUID = "995837f1-b13f-4010-aef1-85d6b56b8797"
+            Properties.Add("Runtime_AccountContact_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID).BrowseGUID = "d21c2edb-6e2e-4e0a-a58a-9ef5ab80b4ab"
+            Properties.Add("Runtime_PersonnelContact_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID).BrowseGUID = "7316f2e8-b2ae-41df-a657-053080a3f79d"
+            With Properties.Add("Runtime_AssignedTo_Personnel_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                 .BrowseGUID = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e" 'Personnels.Personnel
                 .Value = Portal.User.ID
             End With
-            Properties.Add("Runtime_Project_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item).BrowseGUID = "37fb636f-8d25-44f6-ac07-ca80c335963e"
-            Properties.Add("Runtime_ProjectTask_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item).BrowseGUID = "41b15e4b-6c18-4ff3-a376-4d335ce94839"
-            Properties.Add("Runtime_Personnel_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item).BrowseGUID = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e"
+            Properties.Add("Runtime_Project_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID).BrowseGUID = "37fb636f-8d25-44f6-ac07-ca80c335963e"
+            Properties.Add("Runtime_ProjectTask_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID).BrowseGUID = "41b15e4b-6c18-4ff3-a376-4d335ce94839"
+            Properties.Add("Runtime_Personnel_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID).BrowseGUID = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e"
 
             ' Nothing when the defaults hold no team entry, which leaves the team empty. The
             ' property is read-only, so it is only set from these defaults or cleared.
             Dim templateTeamSecuritySetting = templateSecuritySettings.SecuritySettings.FirstOrDefault(Function(x) x.TypeId = Dimensions.DocumentTeamSecuritySetting.Id)
-            With Properties.Add("Runtime_AssignedTo_Team_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item)
+            With Properties.Add("Runtime_AssignedTo_Team_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                 .BrowseGUID = Organization.Groups.Teams.Guid
                 .ReadOnly = True
                 .Value = templateTeamSecuritySetting?.ItemId
             End With
 
-            With Properties.Add("Runtime_Private_Dimension_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item)
+            With Properties.Add("Runtime_Private_Dimension_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                 .BrowseGUID = "2eef78da-605a-4e5a-b8cd-79aa0adc52bf"
                 .Value = templateSecuritySettings.PrivateDimensionId
 
@@ -81,13 +81,13 @@ Namespace Documents
                 End If
                 .RequiresValue = True
             End With
-            Properties.Add("Runtime_Language_Dimension_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item).BrowseGUID = "0c4ab787-2c1e-4a17-a708-9af64a2cb712"
-            Properties.Add("Runtime_CompanySite_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item).BrowseGUID = "148873ea-e563-40ef-9ebd-f682f95f00f3"
-            Properties.Add("Runtime_Subject", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String)
-            Properties.Add("Runtime_DeleteLocalFiles", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean)
-            Properties.Add("Runtime_Item_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Item)
+            Properties.Add("Runtime_Language_Dimension_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID).BrowseGUID = "0c4ab787-2c1e-4a17-a708-9af64a2cb712"
+            Properties.Add("Runtime_CompanySite_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID).BrowseGUID = "148873ea-e563-40ef-9ebd-f682f95f00f3"
+            Properties.Add("Runtime_Subject", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("Runtime_DeleteLocalFiles", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("Runtime_Item_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID)
             Menus.Add("MySaveAndClose", "CreateNewDocument", "disk", "")
-            Properties.Add("Runtime_CreateAsAttachment", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean).Value = False
+            Properties.Add("Runtime_CreateAsAttachment", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean).Value = False
             MyBase.OnCreate()
         End Sub
 
@@ -211,7 +211,7 @@ Namespace Documents
         Private Sub FullTranslate(ByVal table As OblaTec.BW2Browser.Tools.Table, ByVal idcol As String, ByVal boidcol As String, ByVal targetcol As String)
             Dim col As Integer
             If Not table.Columns.Exists(targetcol) Then
-                col = table.Columns.Add(targetcol, DataTypeEnum.String).Index
+                col = table.Columns.Add(targetcol, DataTypeEnum.tString).Index
             Else
                 col = table.Columns.Column(targetcol).Index
             End If
@@ -340,7 +340,7 @@ Namespace Documents
                 scr = Portal.CreateDBScript()
                 scr.AddBeginTransaction()
                 scr.AddCommitAllTransactionsOnExecute()
-                Document.Portal.PostServerEvent(scr, ServerEventEnum.RefreshCounts, Document.ID, Document.BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
+                Document.Portal.PostServerEvent(scr, ServerEventEnum.UpdateEvent, Document.ID, Document.BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
                 scr.Execute()
             Catch ex As Exception
                 Portal.Trace.Log(ex.Message, Me)
@@ -409,7 +409,7 @@ Namespace Documents
 
             Dim templateDoc As DocumentBase = Nothing
             Try
-                templateDoc = Portal.OpenTypedItem(Of DocumentBase)(templateId, Objects.Document.Id, BusinessItem.OpenStyle.ReadOnly)
+                templateDoc = Portal.OpenTypedItem(Of DocumentBase)(templateId, Objects.Document.Id, BusinessItem.OpenStyle.OpenReadOnly)
                 parameters.SerialLetterConfig = templateDoc.Properties("Document_WordAutomationConfigurationXML").ValueAsString
                 parameters.SerialLetterStatusId = templateDoc.Properties("Document_SerialLetter_Status_Dimension_ID").ValueAsInt64
                 If m_dt.GetValueAsBoolean(0, "DocumentType_SerialLetter_AutoDetach") AndAlso
@@ -618,7 +618,7 @@ Namespace Documents
             ' unless it was fixed from outside.
             If m_dt Is Nothing OrElse m_dt.RowCount <> 1 Then
                 For Each np As BusinessProperty In Properties.GetProperties
-                    If np.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.Item Then
+                    If np.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tID Then
                         np.RequiresValue = False
                     End If
                 Next

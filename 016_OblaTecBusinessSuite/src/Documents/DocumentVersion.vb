@@ -13,9 +13,9 @@ Namespace Documents
 Public Class DocumentVersion
     Inherits BusinessSuiteBase
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.AnyUser)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Overridable Sub PrintDocument()
-        Dim document As DocumentBase = CType(Me.OpenItem(Me.Properties("DocumentVersion_Document_ID").Value, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.ExternalReadOnly, Nothing), DocumentBase)
+        Dim document As DocumentBase = CType(Me.OpenItem(Me.Properties("DocumentVersion_Document_ID").Value, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing), DocumentBase)
 
         Try
             document.PrintDocumentVersion(Me)
@@ -26,9 +26,9 @@ Public Class DocumentVersion
     End Sub
 
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.AnyUser)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Overridable Sub OpenDocumentCopy()
-        Dim document As DocumentBase = CType(Me.OpenItem(Me.Properties("DocumentVersion_Document_ID").Value, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.ExternalReadOnly, Nothing), DocumentBase)
+        Dim document As DocumentBase = CType(Me.OpenItem(Me.Properties("DocumentVersion_Document_ID").Value, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing), DocumentBase)
 
         Try
             document.OpenDocumentVersionCopy(Me)
@@ -39,9 +39,9 @@ Public Class DocumentVersion
     End Sub
 
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.AnyUser)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Overridable Sub SaveCopyAs()
-        Dim document As DocumentBase = CType(Me.OpenItem(Me.Properties("DocumentVersion_Document_ID").Value, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.ExternalReadOnly, Nothing), DocumentBase)
+        Dim document As DocumentBase = CType(Me.OpenItem(Me.Properties("DocumentVersion_Document_ID").Value, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing), DocumentBase)
 
         Try
             Dim FilePath As String = ""

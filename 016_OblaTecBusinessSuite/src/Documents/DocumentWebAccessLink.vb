@@ -75,7 +75,7 @@ Namespace Documents
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Dim passwordProperty As BusinessProperty = Properties.Add(PasswordPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+            Dim passwordProperty As BusinessProperty = Properties.Add(PasswordPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
             ' Existing links that have a hash show a fixed mask instead of a password.
             If ID <> 0 AndAlso Not Properties("DocumentWebAccess_PasswordHash").IsEmpty Then
                 passwordProperty.Value = "**********"
@@ -189,7 +189,7 @@ Namespace Documents
             Return email
         End Function
 
-        <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Client)>
+        <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Interactive)>
         Public Sub OpenvNextLinkEmailAndClose()
             ' These values are cached before Save because Password throws once ID is non-zero.
             linkTextValue = LinkText
@@ -205,7 +205,7 @@ Namespace Documents
             Else
                 ' Without a file document as parent, nothing is saved; the caller receives Yes as
                 ' the dialog result.
-                DialogResult = BW2DialogResult.Yes
+                DialogResult = BW2DialogResult.OK
             End If
         End Sub
 

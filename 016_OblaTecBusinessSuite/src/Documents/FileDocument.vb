@@ -44,7 +44,7 @@ Namespace Documents
 			Constants.DocumentManagement.Objects.Document.Guid
 		}
 
-		<CallableAction(CallableActionMode.Internal)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub MarkAsWebActive()
 			' Returning early avoids a second protocol entry. The checks below throw
 			' BW2CancelledException instead of failing silently.
@@ -64,7 +64,7 @@ Namespace Documents
 			Properties("Document_Web_Active").Value = True
 		End Sub
 
-		<CallableAction(CallableActionMode.Internal)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub MarkAsWebInactive()
 			' Unlike MarkAsWebActive there are no checks, so a protocol entry is written even when
 			' the document is already inactive.
@@ -80,7 +80,7 @@ Namespace Documents
 					For Each selectedId As Long In treeGrid.GetSelectedIDs()
 						' The selected ID belongs to the link row. The item opened is that row's
 						' DocumentLink_Item_ID.
-						Dim item As BusinessItem = treeGrid.OpenItem(CType(treeGrid.InnerTable.GetValue(treeGrid.InnerTable.GetRowIndex(selectedId, treeGrid.IDColumn), "DocumentLink_Item_ID"), Long), 0, BusinessItem.OpenStyle.Open)
+						Dim item As BusinessItem = treeGrid.OpenItem(CType(treeGrid.InnerTable.GetValue(treeGrid.InnerTable.GetRowIndex(selectedId, treeGrid.IDColumn), "DocumentLink_Item_ID"), Long), 0, BusinessItem.OpenStyle.Normal)
 						item.Show()
 					Next
 					e.Handled = True
@@ -143,7 +143,7 @@ Namespace Documents
 			Portal.FileServer.CreateDBFileVersion(Me.GUID, newVersion.GUID, dbs)
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Overridable Sub ReplaceDocumentFromFileSystem()
 			Try
 				CheckWriteAccess()
@@ -165,7 +165,7 @@ Namespace Documents
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Overridable Sub ReplaceDocumentFromDocumentManagement()
 			Try
 				CheckWriteAccess()
@@ -188,7 +188,7 @@ Namespace Documents
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Overridable Sub ReplaceDocumentInDocumentManagement()
 			Try
 				CheckWriteAccess()
@@ -251,7 +251,7 @@ Namespace Documents
 			End Try
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Overridable Sub SaveToArchive()
 			Dim fi As New FileInfo(GetDocumentCopy())
 			' Document_Archive is passed as IsInvalid, so an archived attachment becomes an
@@ -276,7 +276,7 @@ Namespace Documents
 			' The async service call is blocked on synchronously. GetAwaiter().GetResult()
 			' rethrows the original exception rather than an AggregateException.
 			Dim documentId As ItemUniqueId = ContainerFactory.GetItem(Of IDocumentService)(Nothing).SaveAttachmentAsDocumentAsync(doc, UniqueId).GetAwaiter().GetResult()
-			Dim item = OpenItem(documentId.Id, documentId.Boid, BusinessItem.OpenStyle.Edit)
+			Dim item = OpenItem(documentId.Id, documentId.Boid, BusinessItem.OpenStyle.OpenForWrite)
 			item.Show()
 		End Sub
 
@@ -316,7 +316,7 @@ Namespace Documents
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SendAsPdf()
 			' Conversion drives the installed Office applications, so it runs on the client only.
 			If Not Application.Interactive Then
@@ -476,7 +476,7 @@ Namespace Documents
 			End If
 		End Function
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SignPdf()
 			Dim docType As String = CStr(Properties("Document_Type").Value)
 			' The check ignores case. A missing type fails it and throws.

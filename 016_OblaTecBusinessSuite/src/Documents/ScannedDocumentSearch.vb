@@ -399,7 +399,7 @@ Namespace Documents
                         CurrentDocument.Close()
                     End If
 
-                    CurrentDocument = Portal.OpenItem(id, boId, BusinessItem.OpenStyle.OpenForViewing)
+                    CurrentDocument = Portal.OpenItem(id, boId, BusinessItem.OpenStyle.OpenReadOnly)
                 End If
             End If
         End Sub

@@ -31,8 +31,8 @@ Namespace Documents
 
             ' Add a copy of all relevant client settings to be displayed and edited on this business item
             '   1. default scanner
-            Me.Properties.Add(RUNTIME_DEFAULTSCANNERID, BusinessProperties.GetPropertyDatatype(DataTypeEnum.String), True).ManagedValue = Portal.User.GetPlattformSetting(USER_SETTINGS_DEFAULTSCANNERID)
-            Me.Properties.Add(RUNTIME_DEFAULTSCANNERNAME, BusinessProperties.GetPropertyDatatype(DataTypeEnum.String), True).ManagedValue = Portal.User.GetPlattformSetting(USER_SETTINGS_DEFAULTSCANNERNAME)
+            Me.Properties.Add(RUNTIME_DEFAULTSCANNERID, BusinessProperties.GetPropertyDatatype(DataTypeEnum.tString), True).ManagedValue = Portal.User.GetPlattformSetting(USER_SETTINGS_DEFAULTSCANNERID)
+            Me.Properties.Add(RUNTIME_DEFAULTSCANNERNAME, BusinessProperties.GetPropertyDatatype(DataTypeEnum.tString), True).ManagedValue = Portal.User.GetPlattformSetting(USER_SETTINGS_DEFAULTSCANNERNAME)
 
             ' The key and caption are both "save", and the item is placed first on the toolbar.
             Me.Menus.Add("SaveAndCloseScannerSettings", "save", "disk", "save")

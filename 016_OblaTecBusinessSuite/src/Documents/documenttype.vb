@@ -216,7 +216,7 @@ Public Class DocumentType
     ' Set after the base sync so that it follows the current ReadOnly state.
     Host.Control("TGSecurity").Enabled = Not [ReadOnly]
   End Sub
-  <CallableAction(CallableActionMode.Disabled)>
+  <CallableAction(CallableActionMode.None)>
   Public Sub CopyTemplate()
     Dim newdocuttype As BusinessItem = Nothing
     Dim document As BusinessItem = Nothing
@@ -227,7 +227,7 @@ Public Class DocumentType
       dbs.AddCommitAllTransactionsOnExecute()
       newdocuttype = CreateItemCopy()
       newdocuttype.Properties("Dimension_Name").Value = GetCaptionByKey("CopyOf") & " " & Properties("Dimension_Name").Value
-      document = OpenItem(CLng(Properties("DocumentType_Template_Document_ID").Value), BusinessItem.OpenStyle.Clone)
+      document = OpenItem(CLng(Properties("DocumentType_Template_Document_ID").Value), BusinessItem.OpenStyle.Normal)
       newdocument = document.CreateItemCopy
       newdocument.Properties("Document_Name").Value = GetCaptionByKey("CopyOf") & " " & newdocument.Properties("Document_Name").Value
       ' The copy gets no lock, the current user as owner, and no attachment link, so it stands on

@@ -28,11 +28,11 @@ Namespace Financials
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Me.Properties.Add("Runtime_Code", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Value)
-            Me.Properties.Add("Runtime_Caption", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Value)
-            Me.Properties.Add("Runtime_SourceAccountChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Value)
+            Me.Properties.Add("Runtime_Code", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
+            Me.Properties.Add("Runtime_Caption", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
+            Me.Properties.Add("Runtime_SourceAccountChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
 
-            Me.Properties.Add("RuntimeEdit_FinancialAccountStructure_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, True, PropertyInfo.ContentType.Value)
+            Me.Properties.Add("RuntimeEdit_FinancialAccountStructure_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal)
 
             ' The code, caption and source chart are prefilled only when the parent is an account
             ' chart; otherwise they stay empty.
@@ -119,7 +119,7 @@ Namespace Financials
                             ' ticks survive a local refresh. Groups start ticked, entries and
                             ' formulas unticked.
                             If Not t.Columns.Exists("FinancialAccountStructure_Checked") Then
-                                t.Columns.Add("FinancialAccountStructure_Checked", DataTypeEnum.Bool)
+                                t.Columns.Add("FinancialAccountStructure_Checked", DataTypeEnum.tBoolean)
                                 For ix As Integer = 0 To t.RowCount - 1
                                     Dim bo_id As Long = CLng(t.GetValue(ix, "FinancialAccountStructure_BOID"))
 

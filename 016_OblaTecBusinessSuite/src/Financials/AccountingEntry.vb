@@ -112,7 +112,7 @@ Public Class AccountingEntry
 	Public Shared Sub OnAddActionsMenu(ByVal sharedactions As SharedActions, ByVal ItemID As Int64, ByVal boi As BusinessObjectInfo)
 
 		If sharedactions.MenuItem.KeyExists("propertychange") Then
-			sharedactions.AddPropertyChangeActions(sharedactions.MenuItem.Item("propertychange"), ItemID, boi, New PropertyChangeActionInfo() {New PropertyChangeActionInfo("FinancialDocumentItem_Verified", PropertyChangeActionInfo.ExpansionMode.Editable, False)})
+			sharedactions.AddPropertyChangeActions(sharedactions.MenuItem.Item("propertychange"), ItemID, boi, New PropertyChangeActionInfo() {New PropertyChangeActionInfo("FinancialDocumentItem_Verified", PropertyChangeActionInfo.ExpansionMode.None, False)})
 		End If
 
 
@@ -128,11 +128,11 @@ Public Class AccountingEntry
 		Try
 
 			'Need to be added in advance to speed up the UI in the MDDocument
-			Me.Properties.Add("Runtime_AmountTax", BusinessProperty.BusinessPropertyDataTypeEnum.Money)
-			Me.Properties.Add("Runtime_AmountTaxBC", BusinessProperty.BusinessPropertyDataTypeEnum.Money)
-			Me.Properties.Add("Runtime_AmountTaxCC", BusinessProperty.BusinessPropertyDataTypeEnum.Money)
-			Me.Properties.Add("Runtime_AmountTaxFAC", BusinessProperty.BusinessPropertyDataTypeEnum.Money)
-			Me.Properties.Add("Runtime_Balance", BusinessProperty.BusinessPropertyDataTypeEnum.Money)
+			Me.Properties.Add("Runtime_AmountTax", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
+			Me.Properties.Add("Runtime_AmountTaxBC", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
+			Me.Properties.Add("Runtime_AmountTaxCC", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
+			Me.Properties.Add("Runtime_AmountTaxFAC", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
+			Me.Properties.Add("Runtime_Balance", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
 
 			' UpdateAmount, UpdateAmountFAC and OnSaveInternal all use this calculator, so it must
 			' be assigned before any amount is computed.
@@ -1039,7 +1039,7 @@ Public Class AccountingEntry
 					' The query finds the account only if it is item-secured and not linked to
 					' this company. The check requires that it never returns a row.
 					Dim qry_company_check As String = "SELECT FinancialAccount_ID FROM terpFinancialAccounts WHERE FinancialAccount_ID = " & financialAccountId & " AND FinancialAccount_ItemSecurityActive = 1 AND NOT EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = FinancialAccount_ID AND ItemSecuritySetting_Related_Item_ID = " & Me.CompanyId & ")"
-					dbs.AddCheck(CheckType.Never, qry_company_check)
+					dbs.AddCheck(CheckType.Empty, qry_company_check)
 					dbs.AddMark("")
 				End If
 			End If
@@ -1048,7 +1048,7 @@ Public Class AccountingEntry
 				If Me.ID = 0 OrElse Me.Properties("FinancialDocumentItem_Taxcode_ID").HasChanged Then
 					dbs.AddMark("SalesPurchaseDocumentItemTaxCodeSecurity")
 					Dim qry_company_check As String = "SELECT Taxcode_ID FROM terpTaxcodes WHERE Taxcode_ID = " & CType(Me.Properties("FinancialDocumentItem_Taxcode_ID").Value, Int64) & " AND Taxcode_CompanyRelationFilterActive = 1 AND NOT EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = Taxcode_ID AND ItemSecuritySetting_Related_Item_ID = " & Me.CompanyId & ")"
-					dbs.AddCheck(CheckType.Never, qry_company_check)
+					dbs.AddCheck(CheckType.Empty, qry_company_check)
 					dbs.AddMark("")
 				End If
 			End If
@@ -1059,7 +1059,7 @@ Public Class AccountingEntry
 					dbs.AddMark("SalesPurchaseDocumentItemCostUnitCompany")
 					' The query finds the cost unit only if it belongs to a different company.
 					Dim qry_company_check As String = "SELECT CostUnit_ID FROM terpCostUnits WHERE CostUnit_ID = " & CType(Me.Properties("FinancialDocumentItem_CostUnit_ID").Value, Int64) & " AND CostUnit_Company_ID <> " & Me.CompanyId
-					dbs.AddCheck(CheckType.Never, qry_company_check)
+					dbs.AddCheck(CheckType.Empty, qry_company_check)
 					dbs.AddMark("")
 				End If
 			End If

@@ -146,7 +146,7 @@ Namespace Financials
                     Dim documentBoID = CLng(documentsToUndo.GetValue(idx, prefix & "Document_BOID"))
                     Dim bi As BusinessItem = Nothing
                     Try
-                        bi = Portal.OpenItem(documentId, documentBoID, BusinessItem.OpenStyle.BypassLocks Or BusinessItem.OpenStyle.NoResolveInSecondPlace)
+                        bi = Portal.OpenItem(documentId, documentBoID, BusinessItem.OpenStyle.OpenForWrite Or BusinessItem.OpenStyle.Normal)
                         ' Every document in the chain must be in the clearing group and be Closed,
                         ' otherwise the whole undo is cancelled.
                         If Not bi.BusinessObject.IsInGroup(clearingGroupGuid) Then

@@ -17,8 +17,8 @@ Namespace Financials
             MyBase.OnCreate()
 			Properties("BankAccount_ChargeProcessingMode").SetListItemsFromEnum(GetType(ChargeProcessingMode), "ChargeProcessingMode_")
 			Properties("BankAccount_BookingDateProcessingMode").SetListItemsFromEnum(GetType(BookingDateProcessingMode), "BookingDateProcessingMode_")
-			Properties.Add("Runtime_BankAccount_IBAN", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.DefaultWithSelect)
-			Properties.Add("Runtime_BankAccount_QRIBAN", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.DefaultWithSelect)
+			Properties.Add("Runtime_BankAccount_IBAN", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_BankAccount_QRIBAN", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
 
 			' Must run after the Runtime_ properties are added above, or SetFormattedIbans throws.
 			SetFormattedIbans(New String() {"BankAccount_IBAN", "BankAccount_QRIBAN"})
@@ -209,7 +209,7 @@ Namespace Financials
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 			' The base currency is read once, when the record is created.
-			Properties.Add("Runtime_Base_Currency_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.GetDefault, True, PropertyInfo.ContentType.DefaultWithSelect).ManagedValue = Business.CurrencyCalculatorFactory.Instance.BaseCurrency.ID
+			Properties.Add("Runtime_Base_Currency_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal).ManagedValue = Business.CurrencyCalculatorFactory.Instance.BaseCurrency.ID
 		End Sub
 
 	End Class

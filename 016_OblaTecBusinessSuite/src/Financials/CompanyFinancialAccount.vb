@@ -90,7 +90,7 @@ Namespace Financials
 						SQL &= " AND CompanyFinancialAccount_ID <> " & CStr(Me.ID)
 					End If
 					dbs.AddSQL(SQL)
-					Portal.PostServerEvent(dbs, OblaTec.BW2Global.ServerEventEnum.BusinessObjectCacheUpdate, CStr(lCompanyFinancialAccountID), "", Long.MaxValue, Long.MaxValue, "", "")
+					Portal.PostServerEvent(dbs, OblaTec.BW2Global.ServerEventEnum.UpdateEvent, CStr(lCompanyFinancialAccountID), "", Long.MaxValue, Long.MaxValue, "", "")
 				End If
 			ElseIf CInt(Portal.GetSQLValue("SELECT COUNT(*) FROM terpCompaniesFinancialAccounts WHERE CompanyFinancialAccount_IsDefault = 1 AND CompanyFinancialAccount_Document_BusinessObject_ID = " & Properties("CompanyFinancialAccount_Document_BusinessObject_ID").Value.ToString() & " AND CompanyFinancialAccount_Company_ID = " & Properties("CompanyFinancialAccount_Company_ID").Value.ToString)) = 0 Then
 				Throw New OblaTec.BW2Browser.BusinessObjects.BW2CancelledException("AtLeastOneFinancialAccountShouldBeDefault", Nothing)

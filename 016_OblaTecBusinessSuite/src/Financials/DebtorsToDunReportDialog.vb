@@ -16,12 +16,12 @@ Namespace Financials
 		''' </summary>
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
-			Dim pCmp = Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.ID, True, PropertyInfo.ContentType.Normal, 0)
+			Dim pCmp = Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
 			pCmp.BrowseGUID = "73282322-ad0b-4ad0-a08c-4af49deee133"
 			pCmp.RequiresValue = True
 			pCmp.MustNotSave = False
 			' Due-since days starts at 0.
-			Dim pDayx = Properties.Add("Runtime_DueSinceDays", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, PropertyInfo.ContentType.Normal, 0)
+			Dim pDayx = Properties.Add("Runtime_DueSinceDays", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 			pDayx.RequiresValue = True
 			pDayx.MustNotSave = False
 			pDayx.Value = 0

@@ -154,17 +154,17 @@ Namespace Financials
 
             m_CurrencyRateCorrections = New Dictionary(Of Long, Decimal)
             m_CurrencyIds = New HashSet(Of Long)
-            With Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, PropertyInfo.ContentType.Picklist_BusinessItems)
+            With Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal)
                 .BrowseGUID = "73282322-ad0b-4ad0-a08c-4af49deee133"   '' Company Advanced Query
                 ' The company picklist is limited to companies allowed under the Financials role.
                 .UserValidationRuleSQL = "[{SQLTemplate.Company.WhereAllowROLE(ROLE=Financials)}]"
             End With
             ' Rates default to today's date.
-            Properties.Add("Runtime_Date", BusinessProperty.BusinessPropertyDataTypeEnum.Date).Value = Date.Today
-            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
-            Properties.Add("Runtime_Currency_ExchangeRate", BusinessProperty.BusinessPropertyDataTypeEnum.Number)
+            Properties.Add("Runtime_Date", BusinessProperty.BusinessPropertyDataTypeEnum.tDate).Value = Date.Today
+            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
+            Properties.Add("Runtime_Currency_ExchangeRate", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
             ' Default caption key; DialogText replaces it.
-            Properties.Add("Runtime_Caption", BusinessProperty.BusinessPropertyDataTypeEnum.String).Value = "*_CurrencyRate"
+            Properties.Add("Runtime_Caption", BusinessProperty.BusinessPropertyDataTypeEnum.tString).Value = "*_CurrencyRate"
         End Sub
 
         ''' -------------------------------------------------------------------------------------------------

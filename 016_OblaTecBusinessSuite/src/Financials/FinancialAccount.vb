@@ -59,19 +59,19 @@ Public Class FinancialAccount
                             ' Columns are added only if missing, so a repeated refresh of the same
                             ' table does not add them twice.
                             If Not .Columns.Exists("NumberOfBankAccounts") Then
-                                .Columns.Add("NumberOfBankAccounts", BW2Global.DataTypeEnum.Integer)
+                                .Columns.Add("NumberOfBankAccounts", BW2Global.DataTypeEnum.tInteger)
                             End If
                             If Not .Columns.Exists("NumberOfProductsVariantsPrizes") Then
-                                .Columns.Add("NumberOfProductsVariantsPrizes", BW2Global.DataTypeEnum.Integer)
+                                .Columns.Add("NumberOfProductsVariantsPrizes", BW2Global.DataTypeEnum.tInteger)
                             End If
                             If Not .Columns.Exists("NumberOfSalesDocumentsItems") Then
-                                .Columns.Add("NumberOfSalesDocumentsItems", BW2Global.DataTypeEnum.Integer)
+                                .Columns.Add("NumberOfSalesDocumentsItems", BW2Global.DataTypeEnum.tInteger)
                             End If
                             If Not .Columns.Exists("NumberOfPurchaseDocumentsItems") Then
-                                .Columns.Add("NumberOfPurchaseDocumentsItems", BW2Global.DataTypeEnum.Integer)
+                                .Columns.Add("NumberOfPurchaseDocumentsItems", BW2Global.DataTypeEnum.tInteger)
                             End If
                             If Not .Columns.Exists("NumberOfFinancialDocumentsItems") Then
-                                .Columns.Add("NumberOfFinancialDocumentsItems", BW2Global.DataTypeEnum.Integer)
+                                .Columns.Add("NumberOfFinancialDocumentsItems", BW2Global.DataTypeEnum.tInteger)
                             End If
                             ' The loop runs backwards because DeleteRow shifts the rows that
                             ' follow. Only companies with at least one dependency stay in the
@@ -114,7 +114,7 @@ Public Class FinancialAccount
                         Try
                             AssertExistingDependencies(SelectedCompanyIDs)
                         Catch ex As ApplicationException When ex.Data.Contains("companyId")
-                            MsgBox(ex.Message, "Prime", MessageBoxStyle.Error, MessageBoxButtonStyle.Ok)
+                            MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly)
                             e.Handled = True
                         End Try
                 End Select
@@ -152,7 +152,7 @@ Public Class FinancialAccount
                     ' do not. For example, {4,3,0,0,0} still allows deactivation.
                     For i As Integer = 2 To arr.GetUpperBound(0)
                         If arr(i) <> 0 Then
-                            MsgBox("AccountEntriesExisting", "Prime", MessageBoxStyle.Error, MessageBoxButtonStyle.Ok)
+                            MsgBox("AccountEntriesExisting", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly)
                             cancel = True
                             Return
                         End If
@@ -162,7 +162,7 @@ Public Class FinancialAccount
                 ' This blocks changing the type even when it does not come from the form, since
                 ' the read-only flag only covers the control.
                 If HasAccountingEntries() Then
-                    MsgBox("AccountHasAccountingEntries", "Prime", MessageBoxStyle.Error, MessageBoxButtonStyle.Ok)
+                    MsgBox("AccountHasAccountingEntries", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly)
                     cancel = True
                     Return
                 End If
@@ -173,15 +173,15 @@ Public Class FinancialAccount
         If sharedactions.MenuItem.KeyExists("propertychange") Then
             Dim MenuItem As OblaTec.BW2Browser.Tools.MenuItem = sharedactions.MenuItem("propertychange")
             Dim PropertiesToSuggest() As PropertyChangeActionInfo = {
-                New PropertyChangeActionInfo("FinancialAccount_Active", PropertyChangeActionInfo.ExpansionMode.Name),
+                New PropertyChangeActionInfo("FinancialAccount_Active", PropertyChangeActionInfo.ExpansionMode.None),
                 New PropertyChangeActionInfo(),
-                New PropertyChangeActionInfo("FinancialAccount_Type_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Name),
-                New PropertyChangeActionInfo("FinancialAccount_Special_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Name),
-                New PropertyChangeActionInfo("FinancialAccount_Currency_ID", PropertyChangeActionInfo.ExpansionMode.Name),
-                New PropertyChangeActionInfo("FinancialAccount_Default_Taxcode_ID", PropertyChangeActionInfo.ExpansionMode.Name),
+                New PropertyChangeActionInfo("FinancialAccount_Type_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None),
+                New PropertyChangeActionInfo("FinancialAccount_Special_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None),
+                New PropertyChangeActionInfo("FinancialAccount_Currency_ID", PropertyChangeActionInfo.ExpansionMode.None),
+                New PropertyChangeActionInfo("FinancialAccount_Default_Taxcode_ID", PropertyChangeActionInfo.ExpansionMode.None),
                 New PropertyChangeActionInfo(),
-                New PropertyChangeActionInfo("FinancialAccount_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Count),
-                New PropertyChangeActionInfo("FinancialAccount_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Count)
+                New PropertyChangeActionInfo("FinancialAccount_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None),
+                New PropertyChangeActionInfo("FinancialAccount_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None)
             }
             sharedactions.AddPropertyChangeActions(MenuItem, ItemID, boi, PropertiesToSuggest)
 
@@ -232,7 +232,7 @@ Public Class FinancialAccount
                     End If
                     For Each FinancialAccountId In ActionMenuItem.ActionCallerInfo.RelatedItemIDRange
                         Dim FinancialAccount As FinancialAccount
-                        FinancialAccount = boi.Portal.OpenItem(FinancialAccountId, BusinessItem.OpenStyle.MayClose, Nothing)
+                        FinancialAccount = boi.Portal.OpenItem(FinancialAccountId, BusinessItem.OpenStyle.Normal, Nothing)
                         Try
                             Dim FinancialAccountActive = CBool(FinancialAccount.Properties("FinancialAccount_ItemSecurityActive").Value)
                             ' Security is activated and saved before any link is created. If it
@@ -315,7 +315,7 @@ Public Class FinancialAccount
                                 If CurrentAccountId = 0 Then
                                     Exit Sub
                                 End If
-                                CurrentAccount = boi.Portal.OpenItem(CurrentAccountId, BusinessItem.OpenStyle.KeepOpen, Nothing)
+                                CurrentAccount = boi.Portal.OpenItem(CurrentAccountId, BusinessItem.OpenStyle.Normal, Nothing)
                                 DeletionExceptionOccured = False
                             End If
                             Dim CurrentRelatedCompanyId As Long = ActiveSecurityTable.GetValue(rowIndex, "ItemSecuritySetting_Related_Item_ID")
@@ -326,7 +326,7 @@ Public Class FinancialAccount
                                     CurrentAccount.AssertExistingDependencies({CurrentRelatedCompanyId})
                                     boi.Portal.DeleteItem(ActiveSecurityTable.GetValue(rowIndex, "ItemSecuritySetting_ID"), ActiveSecurityTable.GetValue(rowIndex, "ItemSecuritySetting_BOID"))
                                 Catch ex As Exception When ex.Data.Contains("companyId")
-                                    boi.Portal.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Error, MessageBoxButtonStyle.Ok)
+                                    boi.Portal.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly)
                                     DeletionExceptionOccured = True
                                 End Try
                             Else

@@ -63,7 +63,7 @@ Namespace Financials
         ''' Creates the expanded hierarchy of all financial account structures.
         ''' </summary>
         ''' -------------------------------------------------------------------------------------------------
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub CreateExpandedHierarchy()
             Dim dbs As DBScript = Portal.CreateDBScript()
             Try

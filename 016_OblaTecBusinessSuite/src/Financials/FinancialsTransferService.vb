@@ -316,7 +316,7 @@ ORDER BY PurchaseDocument_Date, PurchaseDocument_BOID, PurchaseDocument_Number"
         ' document must have no transfer id yet, or be deleted with no delete-transfer id. Once
         ' the UPDATE below has run for an earlier transfer, the check fails. TransferDocuments
         ' then counts the document as failed under the "CHECK" mark.
-        dbs.AddCheck(BW2Global.CheckType.ONEROW, "SELECT " + modeString + "Document_ID FROM " + "terp" + modeString + "Documents WHERE (" + modeString + "Document_FinancialTransfer_ID IS NULL OR (" + modeString + "Document_Edit_Status_Dimension_ID=" & WC.Sales.Dimensions.EditStatusDeleted.Id & " AND " + modeString + "Document_Delete_FinancialTransfer_ID IS NULL)) AND " + modeString + "Document_ID=" + CStr(documentId))
+        dbs.AddCheck(BW2Global.CheckType.NonEmpty, "SELECT " + modeString + "Document_ID FROM " + "terp" + modeString + "Documents WHERE (" + modeString + "Document_FinancialTransfer_ID IS NULL OR (" + modeString + "Document_Edit_Status_Dimension_ID=" & WC.Sales.Dimensions.EditStatusDeleted.Id & " AND " + modeString + "Document_Delete_FinancialTransfer_ID IS NULL)) AND " + modeString + "Document_ID=" + CStr(documentId))
 
         'Einlesen der weiteren Werte des Dokuments folgt
         dbs.AddMark("")
@@ -977,7 +977,7 @@ WHERE Expense_ExpenseReport_ID = {expenseReportId}"
             dbs.AddMark("CHECK")
             ' The same transferable condition as the loading query is checked inside the
             ' transaction. A report changed in between fails under the "CHECK" mark.
-            dbs.AddCheck(BW2Global.CheckType.ONEROW, ReplaceSQL($"SELECT PurchaseDocument_ID FROM terpPurchaseDocuments WHERE [{{SQLTemplate.ExpenseReports.WhereTransferable}}] AND PurchaseDocument_ID = {expenseReportId}"))
+            dbs.AddCheck(BW2Global.CheckType.NonEmpty, ReplaceSQL($"SELECT PurchaseDocument_ID FROM terpPurchaseDocuments WHERE [{{SQLTemplate.ExpenseReports.WhereTransferable}}] AND PurchaseDocument_ID = {expenseReportId}"))
 
             'Einlesen der weiteren Werte des Dokuments folgt
             dbs.AddMark("")

@@ -156,15 +156,15 @@ WHERE CostUnit_Company_ID = {companyId} OR CostUnit_Company_ID IS NULL"
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 
-			Dim runtime_Company_ID = Properties.Add("Runtime_Company_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.AutocompleteProperty, True)
+			Dim runtime_Company_ID = Properties.Add("Runtime_Company_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
 			runtime_Company_ID.BrowseGUID = "73282322-ad0b-4ad0-a08c-4af49deee133"
 			runtime_Company_ID.UserValidationRuleSQL = "[{SQLTemplate.Company.WhereAllowROLE(ROLE=Financials)}]"
 
-			Dim runtime_CompanySite_ID = Properties.Add("Runtime_CompanySite_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.AutocompleteProperty, True)
+			Dim runtime_CompanySite_ID = Properties.Add("Runtime_CompanySite_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
 			runtime_CompanySite_ID.BrowseGUID = "148873ea-e563-40ef-9ebd-f682f95f00f3"
 			runtime_CompanySite_ID.UserValidationRuleSQL = "([{Runtime_Company_ID}]=0 OR CompanySite_Company_ID=[{Runtime_Company_ID}]) AND [{SQLTemplate.CompanySite.WhereAllowROLE(ROLE=Financials)}]"
-			Properties.Add("Runtime_Transaction_Date", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.DateProperty, True)
-			Properties.Add("Runtime_Transaction_Text", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.VarCharProperty, True)
+			Properties.Add("Runtime_Transaction_Date", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True)
+			Properties.Add("Runtime_Transaction_Text", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
 			SetDefaultValues()
 		End Sub

@@ -18,23 +18,23 @@ Namespace Financials
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 
-			Dim pCmp = Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.ID, True, PropertyInfo.ContentType.Normal, 0)
+			Dim pCmp = Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
 			pCmp.BrowseGUID = "73282322-ad0b-4ad0-a08c-4af49deee133"
 			pCmp.RequiresValue = True
 			pCmp.MustNotSave = False
 
 
-			Dim pDate = Properties.Add("Runtime_DatePer", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, PropertyInfo.ContentType.Normal, 0)
+			Dim pDate = Properties.Add("Runtime_DatePer", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
 			pDate.RequiresValue = True
 			pDate.MustNotSave = False
 			pDate.Value = Date.Today
 
-			Dim pPaymentDate = Properties.Add("Runtime_DatePaymentPer", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, PropertyInfo.ContentType.Normal, 0)
+			Dim pPaymentDate = Properties.Add("Runtime_DatePaymentPer", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
 			pPaymentDate.RequiresValue = false
 			' The payment date is optional and starts empty.
 			pPaymentDate.Value = Nothing
 
-			Dim pReportGUID = Properties.Add("Runtime_ReportGUID", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Normal, 0)
+			Dim pReportGUID = Properties.Add("Runtime_ReportGUID", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 			pReportGUID.RequiresValue = True
 			pReportGUID.MustNotSave = False
 		End Sub

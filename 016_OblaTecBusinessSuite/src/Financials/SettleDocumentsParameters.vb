@@ -19,16 +19,16 @@ Namespace Financials
 
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
-            Properties.Add("Runtime_Payment_Date", BusinessProperty.BusinessPropertyDataTypeEnum.DateData, True, PropertyInfo.ContentType.NoContentPossible, 0)
-            Properties.Add("Runtime_CompanyFinancialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.IntegerData, True, PropertyInfo.ContentType.NoContentPossible, 0).RequiresValue = True
-            Properties.Add("Runtime_FinancialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongData, True, PropertyInfo.ContentType.NoContentPossible, 0)
+            Properties.Add("Runtime_Payment_Date", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_CompanyFinancialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+            Properties.Add("Runtime_FinancialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Properties.Add("Runtime_Text", BusinessProperty.BusinessPropertyDataTypeEnum.TextData, True, PropertyInfo.ContentType.NoContentPossible, 0)
+            Properties.Add("Runtime_Text", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongData, True, PropertyInfo.ContentType.NoContentPossible, 0)
-            Properties.Add("Runtime_Document_BusinessObject_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongData, True, PropertyInfo.ContentType.NoContentPossible, 0)
-            Properties.Add("Runtime_FixedTaxcode_Taxcode_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongData, True, PropertyInfo.ContentType.NoContentPossible, 0).BrowseGUID = Constants.Finance.Objects.TaxCode.Guid
-            Properties.Add("Runtime_UseFixedTaxcode", BusinessProperty.BusinessPropertyDataTypeEnum.BooleanData, True, PropertyInfo.ContentType.NoContentPossible, 0)
+            Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_Document_BusinessObject_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_FixedTaxcode_Taxcode_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = Constants.Finance.Objects.TaxCode.Guid
+            Properties.Add("Runtime_UseFixedTaxcode", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
             ' Sets the tax code field's required and read-only state from Runtime_UseFixedTaxcode.
             ' The same pair runs again whenever that flag changes.
@@ -144,7 +144,7 @@ Namespace Financials
                                 End If
                             Else
                                 Dim msg As String = String.Format(Portal.Translation.GetFieldCurrentCaption("InputMinValidationErrorMessage", Nothing), String.Format("{0}", CDate(Properties("Runtime_Payment_Date").MinValue)))
-                                MsgBox(msg, "InputRangeValidationErrorMessageTitle", MessageBoxStyle.OK, MessageBoxButtonStyle.Standard, Nothing, "")
+                                MsgBox(msg, "InputRangeValidationErrorMessageTitle", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                                 Exit Sub
                             End If
 

@@ -23,7 +23,7 @@ Namespace Financials
 
 			Menus.Add("VATAccounting", "VATAccounting", "money5", "")
 
-			Dim upPr = Properties.Add("Runtime_UpToDate", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, PropertyInfo.ContentType.Normal, 0)
+			Dim upPr = Properties.Add("Runtime_UpToDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
 
 			' The default date is the last quarter-end before today. On 15 May it is 31 March; in
 			' January to March it is 31 December of the previous year.
@@ -218,7 +218,7 @@ Namespace Financials
 								tr.AddLockItem(FinanicalDocumentItemID, FinanicalDocumentItemsVATEntries)
 
 								tr.AddMark("CHECK")
-								tr.AddCheck(CheckType.EXIST_NO_ROWS, "SELECT FinancialDocumentItem_ID FROM terpFinancialDocumentsItems WHERE FinancialDocumentItem_FinancialTransfer_ID IS NULL AND FinancialDocumentItem_ID=" & FinanicalDocumentItemID)
+								tr.AddCheck(CheckType.Empty, "SELECT FinancialDocumentItem_ID FROM terpFinancialDocumentsItems WHERE FinancialDocumentItem_FinancialTransfer_ID IS NULL AND FinancialDocumentItem_ID=" & FinanicalDocumentItemID)
 								tr.AddMark("")
 
 								' The new transfer's ID is not known until its insert runs, so it

@@ -98,7 +98,7 @@ Namespace ImportExport
                             End If
                             m_CreatedItems += 1
                         ElseIf Me.ImportOption = ImportOptionEnum.OverrideExistingData OrElse Me.ImportOption = ImportOptionEnum.OverrideOnlyExistingData Then
-                            m_Contract = m_BItem.OpenItem(itemID, BusinessItem.OpenStyle.Edit, Nothing)
+                            m_Contract = m_BItem.OpenItem(itemID, BusinessItem.OpenStyle.OpenForWrite, Nothing)
                             m_UpdatedItems += 1
                         Else
                             m_IgnoredItems += 1

@@ -47,10 +47,10 @@ Namespace JobEngine
 
                 UpdateJob("Data collection completed. Results saved.")
                 RescheduleFromNow = New TimeSpan(7, 0, 0, 0)
-                Status = ResultCode.Succeeded
+                Status = ResultCode.Completed
 
             Catch bex As BW2CancelledException
-                Status = ResultCode.Cancelled
+                Status = ResultCode.Interrupted
 
             Catch ex As Exception
                 Portal.Trace.Log(ex, "Failed to calculate portal db size", Me)

@@ -58,7 +58,7 @@ Namespace JobEngine
 
                 Using statistics As New DeleteStatistics()
                     DoProcessingStep(statistics)
-                    MyBase.Status = ResultCode.Done
+                    MyBase.Status = ResultCode.Completed
 
                     ' CountProcessed also includes rows affected by non-SELECT rules, so those
                     ' alone are enough to trigger the quick rerun.
@@ -70,7 +70,7 @@ Namespace JobEngine
                 End Using
             Catch cancelledException As BW2CancelledException
                 Trace.Information("Delete job has been manually cancelled")
-                MyBase.Status = ResultCode.Stopped
+                MyBase.Status = ResultCode.Interrupted
             Catch ex As Exception
                 ' Status stays Done even on failure; only the longer reschedule delay marks the
                 ' problem.
@@ -78,7 +78,7 @@ Namespace JobEngine
                 Trace.TraceEvent(TraceEventType.Error, 1, ex.StackTrace)
 
                 MyBase.UpdateJob("Delete engine failed", 0, 0, 0, 0, JobNotificationIcon.ID.Warning)
-                MyBase.Status = ResultCode.Done
+                MyBase.Status = ResultCode.Completed
 
                 RescheduleFromNow = TimeSpan.FromSeconds(RescheduleOnFailureInSeconds)
             End Try

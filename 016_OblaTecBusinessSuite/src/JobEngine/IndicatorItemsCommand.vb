@@ -49,7 +49,7 @@ Namespace JobEngine
                         ' Stopping is checked here only every 1000 rules, starting with the first;
                         ' DoProcessingStep also checks after each rule.
                         If i Mod 1000 = 0 AndAlso ServiceStopping() Then
-                            Status = ResultCode.Stopped
+                            Status = ResultCode.Interrupted
                             Return
                         End If
                     Next
@@ -109,7 +109,7 @@ Namespace JobEngine
 
                     ' A rule interrupted by stopping is counted neither as success nor as error.
                     If ServiceStopping() Then
-                        Status = ResultCode.Stopped
+                        Status = ResultCode.Interrupted
                         Return
                     End If
 

@@ -42,24 +42,24 @@ Namespace KnowledgeDesktop
             ' Later steps read and write these runtime columns, so they are added when the loaded
             ' table lacks them.
             If Not t.Columns.Exists("RunTimeHide") Then
-                t.Columns.Add("RunTimeHide", Global.OblaTec.BW2Global.DataTypeEnum.Integer)
+                t.Columns.Add("RunTimeHide", Global.OblaTec.BW2Global.DataTypeEnum.tInteger)
             End If
 
             If Not t.Columns.Exists("RunTimeCreateSubStructure") Then
-                t.Columns.Add("RunTimeCreateSubStructure", Global.OblaTec.BW2Global.DataTypeEnum.Long)
+                t.Columns.Add("RunTimeCreateSubStructure", Global.OblaTec.BW2Global.DataTypeEnum.tLong)
             End If
 
             If Not t.Columns.Exists("View_Caption") Then
-                t.Columns.Add("View_Caption", Global.OblaTec.BW2Global.DataTypeEnum.String)
+                t.Columns.Add("View_Caption", Global.OblaTec.BW2Global.DataTypeEnum.tString)
             End If
 
 
             If Not t.Columns.Exists("View_Count") Then
-                t.Columns.Add("View_Count", Global.OblaTec.BW2Global.DataTypeEnum.String)
+                t.Columns.Add("View_Count", Global.OblaTec.BW2Global.DataTypeEnum.tString)
             End If
 
             If Not t.Columns.Exists("RunTimeRestrictUpdateTranslation") Then
-                t.Columns.Add("RunTimeRestrictUpdateTranslation", Global.OblaTec.BW2Global.DataTypeEnum.Boolean)
+                t.Columns.Add("RunTimeRestrictUpdateTranslation", Global.OblaTec.BW2Global.DataTypeEnum.tBoolean)
             End If
 
             ' A failure while adding identifier nodes is logged, and the explorer still loads
@@ -613,7 +613,7 @@ Namespace KnowledgeDesktop
                                 If idMap.ContainsKey(orig_id) Then
                                     'repeated style
                                     Dim seed As Long = Long.MaxValue
-                                    If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.Long Then
+                                    If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
                                         seed = Integer.MaxValue
                                     End If
                                     seed += idMapCounter 'to minimize danger of conflict with other views
@@ -738,7 +738,7 @@ Namespace KnowledgeDesktop
                                 Next
 
                                 Dim new_id = Long.MaxValue
-                                If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.Long Then
+                                If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
                                     new_id = Integer.MaxValue
                                 End If
 
@@ -1063,7 +1063,7 @@ Namespace KnowledgeDesktop
                     ' "WarningCheckedOutDocuments".
                     If docCheckCount > 1 Then docCheckMsg = docCheckMsg & "s"
                     If Portal.RegistryEntryBoolean("575a42b0-0eff-458b-b566-4dec904ca924") Then
-                        MsgBox("Error" & docCheckMsg, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, dictParam)
+                        MsgBox("Error" & docCheckMsg, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, dictParam)
                         cancel = True
                     Else
                         ' Answering Yes keeps the application open.
@@ -2188,11 +2188,11 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         Friend Sub CheckIntegrity(innertable As Table)
 
             If Not innertable.Columns.Exists("RunTimeHide") Then
-                innertable.Columns.Add("RunTimeHide", Global.OblaTec.BW2Global.DataTypeEnum.Integer)
+                innertable.Columns.Add("RunTimeHide", Global.OblaTec.BW2Global.DataTypeEnum.tInteger)
             End If
 
             If Not innertable.Columns.Exists("RunTimeCreateSubStructure") Then
-                innertable.Columns.Add("RunTimeCreateSubStructure", Global.OblaTec.BW2Global.DataTypeEnum.Long)
+                innertable.Columns.Add("RunTimeCreateSubStructure", Global.OblaTec.BW2Global.DataTypeEnum.tLong)
             End If
 
             For i As Integer = 0 To innertable.RowCount - 1
@@ -2622,7 +2622,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
             m_NotifyIcon.ContextMenu = Nothing
         End Sub
 
-        <BW2Browser.BusinessObjects.CallableAction(CallableActionMode.System)>
+        <BW2Browser.BusinessObjects.CallableAction(CallableActionMode.None)>
         Public Sub ShowInbox()
             Try
                 Dim tbd As OblaTec.BW2Browser.Controls.TreeGrid = CType(Me.Host.Control("TGViews"), OblaTec.BW2Browser.Controls.TreeGrid)
@@ -2662,10 +2662,10 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         Private Sub m_AsyncThumbnailLoader_AsyncDataAvailable(AsyncGetTableProvider As AsyncGetTableProvider, AsyncGetTableConsumer As AsyncGetTableConsumer, customObject As Object, table As Tools.Table) Handles m_AsyncReminderLoader.AsyncDataAvailable
             Dim Reminderdatatable As New Tools.Table
             Reminderdatatable.SetBytes(table.GetBytes)
-            Reminderdatatable.Columns.Add("Runtime_Overdue", OblaTec.BW2Global.DataTypeEnum.String)
-            Reminderdatatable.Columns.Add("Runtime_IsOverdue", OblaTec.BW2Global.DataTypeEnum.Boolean)
-            Reminderdatatable.Columns.Add("Runtime_IsReminderOverdue", OblaTec.BW2Global.DataTypeEnum.Boolean)
-            Reminderdatatable.Columns.Add("Runtime_HistoryBarTopic", OblaTec.BW2Global.DataTypeEnum.String)
+            Reminderdatatable.Columns.Add("Runtime_Overdue", OblaTec.BW2Global.DataTypeEnum.tString)
+            Reminderdatatable.Columns.Add("Runtime_IsOverdue", OblaTec.BW2Global.DataTypeEnum.tBoolean)
+            Reminderdatatable.Columns.Add("Runtime_IsReminderOverdue", OblaTec.BW2Global.DataTypeEnum.tBoolean)
+            Reminderdatatable.Columns.Add("Runtime_HistoryBarTopic", OblaTec.BW2Global.DataTypeEnum.tString)
 
             m_ReminderTable = Reminderdatatable
         End Sub
@@ -2846,7 +2846,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
             End If
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(CallableActionMode.System)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(CallableActionMode.None)>
         Public Sub ShowReminder()
             UpdateReminderDisplay(ShowReminderDialog.Always)
         End Sub
@@ -2945,7 +2945,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
 
 #Region "Maintain Actions"
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(CallableActionMode.System)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(CallableActionMode.None)>
         Public Sub CleanupCachedDocuments()
 
             MyBase.Application.FileManager.AttachmentManager.CleanupCachedDocuments(New OblaTec.BW2Browser.BusinessObjects.AttachmentManager.CleanupPolicy(False, TimeSpan.FromDays(0), True))

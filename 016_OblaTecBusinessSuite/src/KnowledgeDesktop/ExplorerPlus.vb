@@ -461,7 +461,7 @@ Public Class ExplorerPlus
                     Try
                         ' Each account is opened silently, switched off and saved. The Finally
                         ' block closes it even when Save throws.
-                        emailAccount = Portal.OpenItem(emailAccountId, BusinessItem.OpenStyle.Silent, Nothing)
+                        emailAccount = Portal.OpenItem(emailAccountId, BusinessItem.OpenStyle.Normal, Nothing)
                         If emailAccount IsNot Nothing Then
                             emailAccount.Properties("EmailAccount_AutoReply").Value = 0
                             emailAccount.Save()
@@ -545,10 +545,10 @@ Public Class ExplorerPlus
     Private Sub UpdateExplorerViewFilter()
         Dim view As Table = CloneExplorerData()
         If Not view.Columns.Exists("View_Caption") Then
-            view.Columns.Add("View_Caption", DataTypeEnum.String)
+            view.Columns.Add("View_Caption", DataTypeEnum.tString)
         End If
         If Not view.Columns.Exists("View_Picturename") Then
-            view.Columns.Add("View_Picturename", DataTypeEnum.String)
+            view.Columns.Add("View_Picturename", DataTypeEnum.tString)
         End If
 
         ' Only top-level rows flagged as main explorer pages become main tabs.
@@ -914,7 +914,7 @@ Public Class ExplorerPlus
 #End Region
 
 #Region "Plus only"
-    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Instant)>
+    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.None)>
     Public Sub OpenHelp()
         Dim helpUri As String = Portal.RegistryEntry("278aba95-32ac-4fda-ad1d-800f9491e63f")
         ' Only values that start with "http" are opened, which also covers "https". Any other
@@ -926,7 +926,7 @@ Public Class ExplorerPlus
         End If
     End Sub
 
-    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Instant)>
+    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.None)>
     Public Sub ReleaseLicenseModules()
         ' Lets try to free unused modules first
         TryReleaseUnusedLicenseModules()
@@ -937,11 +937,11 @@ Public Class ExplorerPlus
             Portal.Trace.Log(ex, "Failed to force releasing license modules", Me)
             ' Shown to the user as well as logged, because this action is started directly by the
             ' user.
-            MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OK, Nothing, "")
+            MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
         End Try
     End Sub
 
-    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Instant)>
+    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.None)>
     Public Sub NortavexImportBaublatt()
         ' Creates the item from its GUID without saving it and shows it as a dialog.
         Dim nortavexImportBaublattBinder As BusinessItem = Me.Portal.CreateItem("e6e6fc1f-e5ec-474d-a7ae-ffbf2eeb125e", False)

@@ -27,8 +27,8 @@ Public Class ExplorerSecondLevel
   Private m_FromViewID As Long
 
   Protected Overrides Sub OnCreate()
-    Properties.Add("Runtime_FromSubStructure", BusinessProperty.BusinessPropertyDataTypeEnum.TypeIntegerValue, True, PropertyInfo.ContentType.Guessed)
-    Properties.Add("Runtime_FromViewID", BusinessProperty.BusinessPropertyDataTypeEnum.TypeIntegerValue, True, PropertyInfo.ContentType.Guessed)
+    Properties.Add("Runtime_FromSubStructure", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal)
+    Properties.Add("Runtime_FromViewID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal)
   End Sub
 
   ''' <summary>
@@ -171,7 +171,7 @@ Public Class ExplorerView
     End If
   End Sub
 
-  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Scripting)> _
+  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)> _
   Public Overridable Sub OpenInNewWindow()
     Try
       Dim TGrid As OblaTec.BW2Browser.Controls.TreeGrid = ActionCallerInfo.CallingObject
@@ -249,7 +249,7 @@ Public Class ExplorerView
         If Not item.ReadOnly Then
           'Create Property if not already exists
           If Not item.Properties.Exists("Runtime_Selected_View_ID") Then
-            item.Properties.Add("Runtime_Selected_View_ID", BusinessProperty.BusinessPropertyDataTypeEnum.TypeIntegerValue, True, PropertyInfo.ContentType.Guessed)
+            item.Properties.Add("Runtime_Selected_View_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal)
           End If
           item.Properties("Runtime_Selected_View_ID").Value = ViewID
         End If
@@ -362,7 +362,7 @@ Public Class ExplorerView
         If host Is Nothing Then Exit Sub
         Dim view_host As OblaTec.BW2Browser.Forms.FormHost = host.Control("FormHostView")
         If Not view_host.BusinessItem.Properties.Exists("Runtime_Selected_View_ID") Then
-          view_host.BusinessItem.Properties.Add("Runtime_Selected_View_ID", BusinessProperty.BusinessPropertyDataTypeEnum.TypeIntegerValue, True, PropertyInfo.ContentType.Guessed)
+          view_host.BusinessItem.Properties.Add("Runtime_Selected_View_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal)
         End If
         ' The new filter ID is stored before the user settings are written, so the pane reopens on
         ' the new custom view.
@@ -390,17 +390,17 @@ End Class
 Public Class ExplorerViewFilter
   Inherits OblaTec.BW2Browser.BusinessObjects.BusinessItem
 
-  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Scripting)> _
+  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)> _
   Public Overridable Sub RemoveCustomFilter()
     DeleteWithQuestion()
   End Sub
 
-  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Scripting)> _
+  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)> _
   Public Overridable Sub EditCustomFilter()
     Show()
   End Sub
 
-  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Scripting)> _
+  <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)> _
     Public Overridable Sub RenameCustomFilter()
         Dim result As String = InputBox("RenameView", "businessobject_350ff960-5e71-46cf-9303-53de156c44ed", "msgbox2", Properties("ViewFilter_Name").Value, Nothing)
         ' An empty answer leaves the name unchanged.

@@ -56,9 +56,9 @@ Public Class RecycleBinSearch
                     Dim args As TreeGrid.RefreshingData = CType(e, TreeGrid.RefreshingData)
 
                     Dim tb As New Table
-                    tb.Columns.Add("RecycleBin_PictureKey", DataTypeEnum.String)
-                    tb.Columns.Add("RecycleBin_Caption", DataTypeEnum.String)
-                    tb.Columns.Add("RecycleBin_Item_GUID", DataTypeEnum.Guid)
+                    tb.Columns.Add("RecycleBin_PictureKey", DataTypeEnum.tString)
+                    tb.Columns.Add("RecycleBin_Caption", DataTypeEnum.tString)
+                    tb.Columns.Add("RecycleBin_Item_GUID", DataTypeEnum.tUniqueID)
 
                     Dim Members() As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectGroupInfos("0ce1f43d-9d96-40bb-8e19-6080cbd69a59").Members
                     Dim MembersOrderedByCode As New SortedList(Of String, BusinessObjectInfo)

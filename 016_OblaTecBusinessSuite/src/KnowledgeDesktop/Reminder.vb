@@ -4,7 +4,7 @@ Public Class Reminder
     Inherits OblaTec.BW2Browser.BusinessObjects.BusinessItem
 
     Protected Overrides Sub OnCreate()
-        Dim Prop As OblaTec.BW2Browser.BusinessObjects.BusinessProperty = Properties.Add("Runtime_SnoozeMinutes", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True)
+        Dim Prop As OblaTec.BW2Browser.BusinessObjects.BusinessProperty = Properties.Add("Runtime_SnoozeMinutes", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
         ' Snooze choices in minutes: 24 * 60 = 1440 (one day), 48 * 60 = 2880, 7 * 24 * 60 = 10080
         ' (one week), 2 * 7 * 24 * 60 = 20160. The default of 5 set below must stay one of these
         ' values.
@@ -28,7 +28,7 @@ Public Class Reminder
                     ' GetSelectedIDs also fills the count, which is passed on to OpenItems with
                     ' the IDs.
                     Dim IDs() As Long = CType(Host.Control("TGReminders"), OblaTec.BW2Browser.Controls.TreeGrid).GetSelectedIDs(DismissedCount)
-                    Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(IDs, DismissedCount, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.FullEditable, Application.ProgressBarProvider)
+                    Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(IDs, DismissedCount, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Application.ProgressBarProvider)
                     Dim i As Integer
                     For i = 0 To Items.GetUpperBound(0)
                         Items(i).Properties("Activity_DateReminder").Value = Nothing
@@ -60,7 +60,7 @@ Public Class Reminder
                             ' when the script runs.
                             DBS.AddBeginTransaction()
                             DBS.AddCommitAllTransactionsOnExecute()
-                            Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(Nothing, lstItemIDs.ToArray(), lstBOIDs.ToArray(), OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.FullEditable)
+                            Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(Nothing, lstItemIDs.ToArray(), lstBOIDs.ToArray(), OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
                             Try
                                 For Each Item As OblaTec.BW2Browser.BusinessObjects.BusinessItem In Items
                                     Item.Properties("Activity_DateReminder").Value = Nothing
@@ -82,7 +82,7 @@ Public Class Reminder
                 Case "ButtonSnooze"
                     Dim SnoozedCount As Long = 0
                     Dim IDs() As Long = CType(Host.Control("TGReminders"), OblaTec.BW2Browser.Controls.TreeGrid).GetSelectedIDs(SnoozedCount)
-                    Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(IDs, SnoozedCount, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.FullEditable, Application.ProgressBarProvider)
+                    Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(IDs, SnoozedCount, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Application.ProgressBarProvider)
                     For i As Integer = 0 To Items.GetUpperBound(0)
                         ' Each opened item must implement IReminderActivityItem, or the cast
                         ' throws.

@@ -45,7 +45,7 @@ Namespace Notifications
 			MyBase.OnPostServerEvent(se, cancel)
 			Dim recipient_id = CLng(Properties("Notification_User_ID").Value)
 			PostServerEvent(se.Dbs, se.EventType, se.Source_ID, recipient_id, se.Filter)
-			If se.EventType <> ServerEventEnum.Deleted Then
+			If se.EventType <> ServerEventEnum.DeleteEvent Then
 				Dim sender_id = CLng(Properties("Notification_Sender_User_ID").Value)
 				If sender_id <> recipient_id Then PostServerEvent(se.Dbs, se.EventType, se.Source_ID, sender_id, se.Filter)
 			End If
@@ -75,12 +75,12 @@ Namespace Notifications
 
 		End Sub
 
-		<CallableAction(CallableActionMode.AlwaysEnabled)> Public Sub MarkComplete()
+		<CallableAction(CallableActionMode.None)> Public Sub MarkComplete()
 			Properties("Notification_Completed").Value = True
 			ItemRead = True
 		End Sub
 
-		<CallableAction(CallableActionMode.AlwaysEnabled)> Public Sub MarkMonitoringComplete()
+		<CallableAction(CallableActionMode.None)> Public Sub MarkMonitoringComplete()
 			Properties("Notification_MonitoringCompleted").Value = True
 			ItemRead = True
 		End Sub

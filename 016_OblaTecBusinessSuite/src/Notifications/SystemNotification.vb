@@ -30,7 +30,7 @@ Namespace Notifications
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.AlwaysEnabled)> Public Sub MarkComplete()
+		<CallableAction(CallableActionMode.None)> Public Sub MarkComplete()
 			' Sets Completed and marks the item read.
 			Properties("Notification_Completed").Value = True
 			ItemRead = True

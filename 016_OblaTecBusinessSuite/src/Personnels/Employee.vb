@@ -14,8 +14,8 @@ Namespace Personnels
 			MyBase.OnCreate()
 
 			' Runtime passkey dates, filled in OnLayout and by the passkey buttons.
-			Properties.Add("Runtime_PasskeyCreationDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, True)
-			Properties.Add("Runtime_PasskeyLastUsedDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, True)
+			Properties.Add("Runtime_PasskeyCreationDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True)
+			Properties.Add("Runtime_PasskeyLastUsedDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True)
 		End Sub
 
 		Protected Overrides Sub OnLayout()
@@ -89,7 +89,7 @@ Namespace Personnels
 		End Sub
 
 
-		<CallableAction(CallableActionMode.Browse)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SetPersonnelSalutations()
 			Dim sql As String = "SELECT PersonnelSalutation_ID " & vbCrLf
 			sql += " FROM terpPersonnelsSalutations " & vbCrLf
@@ -127,7 +127,7 @@ Namespace Personnels
 			' Any failure opening or reading the site is swallowed. The address is then built from
 			' whatever maInfo already holds, which may be only partly filled.
 			Try
-				company_site = Portal.CurrentInstance.OpenItem(Me.Properties("Personnel_CompanySite_ID").Value, BusinessItem.OpenStyle.ReadOnlyCompiled)
+				company_site = Portal.CurrentInstance.OpenItem(Me.Properties("Personnel_CompanySite_ID").Value, BusinessItem.OpenStyle.OpenReadOnly)
 				If company_site IsNot Nothing Then
 					maInfo.LastName = company_site.Properties("CompanySite_LastName").ValueAsString()
 					maInfo.AddressLine1 = company_site.Properties("CompanySite_AddressLine1").ValueAsString()
@@ -156,7 +156,7 @@ Namespace Personnels
 				' Returns Nothing when the item cannot be opened. Any failure, including
 				' decryption, becomes a BW2SecurityException that keeps the original as its inner
 				' exception.
-				employeeItem = p.OpenItem(employeeId, BusinessItem.OpenStyle.ReadOnlyCompiled)
+				employeeItem = p.OpenItem(employeeId, BusinessItem.OpenStyle.OpenReadOnly)
 				If employeeItem IsNot Nothing Then
 					res = employeeItem.DecryptPasswordProperty("Personnel_MobileUser_PasswordEncrypted", "Personnel_MobileUser_PasswordSalt")
 				End If
@@ -197,7 +197,7 @@ Namespace Personnels
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.Custom)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub SetActive(aci As ActionCallerInfo)
 			Dim callingItem As BusinessItem = aci.GetCallingBusinessItem()
 			' With no calling item or an empty ID range, nothing is saved or changed.
@@ -211,7 +211,7 @@ Namespace Personnels
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.Custom)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub SetInactive(aci As ActionCallerInfo)
 			Dim callingItem As BusinessItem = aci.GetCallingBusinessItem()
 			If callingItem IsNot Nothing AndAlso aci.RelatedItemIDRange.Any() Then

@@ -43,25 +43,25 @@ Public Class ExternalEmployee
 			' Array order is menu order, and the entries without arguments stand between related
 			' groups.
 			Dim PropertyChanges As OblaTec.BW2Browser.Tools.PropertyChangeActionInfo() = {
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Active", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.All, False),
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("AccountContact_Influence_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.All, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Active", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("AccountContact_Influence_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo,
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Language_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Any, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Language_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("AccountContact_Sales_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("AccountContact_Support_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo,
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("AccountContact_Gift_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.All, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("AccountContact_Gift_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo,
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Company_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.All, False),
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_CompanySite_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.All, False),
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_BusinessUnit_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.All, False),
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_CostUnit__ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.All, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Company_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_CompanySite_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_BusinessUnit_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_CostUnit__ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo,
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Manager_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Assistant_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo,
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Any, False),
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Any, False)
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False)
 			}
 			sharedactions.AddPropertyChangeActions(PropertyChangesMenu, ItemID, boi, PropertyChanges)
 		End If

@@ -17,7 +17,7 @@ Namespace Personnels
 
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
-            Properties.Add("TeamIDs", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.CSV)
+            Properties.Add("TeamIDs", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
             FillTeamIDs()
             Me.Menus.Add("SetDefaultEmailAccount", "SetDefaultEmailAccount",
                          "email", "")
@@ -237,7 +237,7 @@ Namespace Personnels
                         ' All three must hold.
                         qmie.Return = Not tg.ReadOnly AndAlso
                             Portal.User.HasPermissionStatic(Portal.ConfigurationInfo.BusinessObjectInfos(tg.BusinessObjectGUID).SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Create, Nothing, 0, Nothing) AndAlso
-                            tg.Protection = RoleProtector.ProtectionLevel.Restricted
+                            tg.Protection = RoleProtector.ProtectionLevel.ReadWrite
                         e.Handled = True
                     End If
                 End If
@@ -420,18 +420,18 @@ Namespace Personnels
                 Dim propertyChangeActions() As PropertyChangeActionInfo =
                 {
                     New PropertyChangeActionInfo,
-                    New PropertyChangeActionInfo("Personnel_Language_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.IncludeSubitems, False),
+                    New PropertyChangeActionInfo("Personnel_Language_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
                     New PropertyChangeActionInfo,
-                    New PropertyChangeActionInfo("Personnel_Company_ID", PropertyChangeActionInfo.ExpansionMode.RootAndChildren, False),
-                    New PropertyChangeActionInfo("Personnel_CompanySite_ID", PropertyChangeActionInfo.ExpansionMode.RootAndChildren, False),
-                    New PropertyChangeActionInfo("Personnel_BusinessUnit_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.RootAndChildren, False),
-                    New PropertyChangeActionInfo("Personnel_CostUnit__ID", PropertyChangeActionInfo.ExpansionMode.RootAndChildren, False),
+                    New PropertyChangeActionInfo("Personnel_Company_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+                    New PropertyChangeActionInfo("Personnel_CompanySite_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+                    New PropertyChangeActionInfo("Personnel_BusinessUnit_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+                    New PropertyChangeActionInfo("Personnel_CostUnit__ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
                     New PropertyChangeActionInfo,
-                    New PropertyChangeActionInfo("Personnel_Manager_Personnel_ID", PropertyChangeActionInfo.ExpansionMode.OneItem, False),
-                    New PropertyChangeActionInfo("Personnel_Assistant_Personnel_ID", PropertyChangeActionInfo.ExpansionMode.OneItem, False),
+                    New PropertyChangeActionInfo("Personnel_Manager_Personnel_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+                    New PropertyChangeActionInfo("Personnel_Assistant_Personnel_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
                     New PropertyChangeActionInfo,
-                    New PropertyChangeActionInfo("Personnel_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.IncludeSubitems, False),
-                    New PropertyChangeActionInfo("Personnel_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.IncludeSubitems, False)
+                    New PropertyChangeActionInfo("Personnel_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+                    New PropertyChangeActionInfo("Personnel_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False)
                 }
                 sharedactions.AddPropertyChangeActions(propertyChangeMenu, ItemID, boi, propertyChangeActions)
                 sharedactions.AddSeparatorToMenu(propertyChangeMenu)
@@ -455,7 +455,7 @@ Namespace Personnels
             Portal.SetUserRegistryEntryValue("8282724a-202c-46f2-a004-e62514a93dee", ID, guid, dbs)
         End Sub
 
-        <BusinessObjects.CallableAction(CallableActionMode.Standard)>
+        <BusinessObjects.CallableAction(CallableActionMode.None)>
         Public Sub ChangePasswordDialog()
             Portal.User.ChangePasswordDialog(ID)
         End Sub
@@ -464,7 +464,7 @@ Namespace Personnels
             MoveRelationsTo("bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", 0, "", "")
         End Sub
 
-        <CallableAction(CallableActionMode.MultipleItemsAction)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub CopyRoleGroupAssignments(aci As ActionCallerInfo)
             If aci.RelatedItemIDRange.Length > 0 Then
                 Dim bi As BusinessItem = aci.GetCallingBusinessItem(True)
@@ -540,7 +540,7 @@ Namespace Personnels
                             Dim bid As Long = bi.Portal.GetItemBOID(targetPersonnelId)
                             ' The server event and mutation are queued per target inside the same
                             ' script. Nothing takes effect until the single Execute below.
-                            bi.Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.User_Role_GroupChange, targetPersonnelId, bid)
+                            bi.Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.UpdateEvent, targetPersonnelId, bid)
                             dbs.AddWriteMutation(targetPersonnelId.ToString, bid)
                         Next
                         dbs.Execute()
@@ -612,7 +612,7 @@ Namespace Personnels
 
         End Sub
 
-        <CallableAction(CallableActionMode.Standard)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub ExportAllEmails()
             Dim dbs As DBScript = Portal.CreateDBScript
             dbs.AddBeginTransaction()
@@ -626,7 +626,7 @@ Namespace Personnels
             MsgBox("Export has been scheduled.", "Prime")
         End Sub
 
-        <BusinessObjects.CallableAction(CallableActionMode.MultipleItemsAction)>
+        <BusinessObjects.CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ArchiveEmails(aci As BusinessObjects.ActionCallerInfo)
             Dim days As String = OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem.InputBox("DaysCountNotEdited", "ArchiveEmailsAction",
                                                                         "msgbox2")
@@ -660,7 +660,7 @@ Namespace Personnels
             End If
         End Sub
 
-        <BusinessObjects.CallableAction(CallableActionMode.MultipleItemsAction)>
+        <BusinessObjects.CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ArchiveDocuments(aci As BusinessObjects.ActionCallerInfo)
             Dim rule As BusinessItem = OblaTec.BW2Browser.Portal.CurrentInstance.CreateItem("482b2293-4ef4-4d7e-b08a-5d12301f1233", False)
             rule.ShowDialog()
@@ -686,7 +686,7 @@ Namespace Personnels
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.MultipleItemsAction)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ResetUserSettings(aci As ActionCallerInfo)
             If aci.RelatedItemIDRange.Length = 0 Then
                 Return
@@ -714,7 +714,7 @@ Namespace Personnels
                         Dim currentUserBoid = aci.RelatedItemBOIDRange(i)
 
                         dbs.AddSQL("DELETE FROM [dbo].[tbw2UserSettings] WHERE [UserSetting_User_ID] = " & currentUserId)
-                        Dim serverEvent = New ServerEventInfo(BW2Global.ServerEventEnum.User_Role_GroupChange, currentUserId, currentUserBoid)
+                        Dim serverEvent = New ServerEventInfo(BW2Global.ServerEventEnum.UpdateEvent, currentUserId, currentUserBoid)
                         serverEvent.DataDictionary.Add("ResetUserSettings", currentUserId.ToString())
                         aci.GetCallingBusinessItem(False).Portal.PostServerEvent(dbs, serverEvent, ServerEventContext.TargetType.Configuration)
                     Else

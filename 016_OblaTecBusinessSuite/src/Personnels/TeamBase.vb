@@ -46,7 +46,7 @@ Namespace Personnels
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.Write)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ArchiveEmails(ByVal aci As ActionCallerInfo)
             Dim days As String = Portal.CurrentInstance.Application.StartItem.InputBox("DaysCountNotEdited", "Prime")
             ' Non-numeric input stops here, before any job is queued.

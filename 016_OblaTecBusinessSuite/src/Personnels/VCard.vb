@@ -40,7 +40,7 @@ Public Class VCard
 
         ' The account is opened read-only. The Finally block closes it even if a property copy
         ' throws.
-        Dim account As Accounts.Account = Me.OpenItem(contact.Properties("AccountContact_Account_ID").Value, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.ReadOnly, Nothing)
+        Dim account As Accounts.Account = Me.OpenItem(contact.Properties("AccountContact_Account_ID").Value, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 
         Try
 

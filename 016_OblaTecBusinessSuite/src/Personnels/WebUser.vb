@@ -178,7 +178,7 @@ Namespace Personnels
 				' Warns when any permission in the account-restricted roles has no account. Any
 				' answer but Yes keeps the item open.
 				If Portal.GetTable($"SELECT AuthPermission_ID FROM tbw2AuthPermissions WHERE AuthPermission_AuthPrincipal_ID = {PrincipalId} AND AuthPermission_AuthRole_ID IN ( {String.Join(",", RestrictedByAccountRolesId)}) AND AuthPermission_Account_ID IS NULL").RowCount > 0 AndAlso
-				 MsgBox("PortalWebUserPermissionWithoutRestrictionsByAccountWarning", "Prime", MessageBoxStyle.YesNoQuestionIcon) <> MessageBoxButton.Yes Then
+				 MsgBox("PortalWebUserPermissionWithoutRestrictionsByAccountWarning", "Prime", MessageBoxStyle.Question) <> MessageBoxButton.Yes Then
 					cancel = True
 					Return
 				End If
@@ -206,12 +206,12 @@ Namespace Personnels
 		End Sub
 
 
-		<CallableAction(CallableActionMode.Action)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub ChangePasswordDialog()
 			Portal.User.ChangePasswordDialog(ID)
 		End Sub
 
-		<CallableAction(CallableActionMode.Action)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub RestrictPermissionsByAccount()
 			' Browse yields 0 when nothing is picked. Any other ID counts as True.
 			Dim accountId As Int64 = Browse(Constants.Accounts.Objects.Account.Guid)
@@ -249,12 +249,12 @@ Namespace Personnels
 #Region " Private methods "
 
 		Private Sub AddUserDetailsProperties()
-			Me.Properties.Add(PropertyPrincipalId, BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add(PropertySalutation, BusinessProperty.BusinessPropertyDataTypeEnum.String, True, Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add(PropertyLastName, BusinessProperty.BusinessPropertyDataTypeEnum.String, True, Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add(PropertyFirstName, BusinessProperty.BusinessPropertyDataTypeEnum.String, True, Infos.PropertyInfo.ContentType.None, 0)
-			Me.Properties.Add(PropertyEmail, BusinessProperty.BusinessPropertyDataTypeEnum.String, True, Infos.PropertyInfo.ContentType.Email, 0)
-			Me.Properties.Add(PropertyActive, BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, Infos.PropertyInfo.ContentType.None, 0)
+			Me.Properties.Add(PropertyPrincipalId, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add(PropertySalutation, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add(PropertyLastName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add(PropertyFirstName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add(PropertyEmail, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctEmailAddress, 0)
+			Me.Properties.Add(PropertyActive, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 			For Each name In {PropertySalutation, PropertyLastName, PropertyFirstName, PropertyEmail, PropertyActive}
 				Me.Properties(name).MustNotSave = False
 			Next

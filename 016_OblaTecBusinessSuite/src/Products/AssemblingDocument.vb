@@ -67,7 +67,7 @@ Namespace Products
             ' changes before the first save.
             If ID = 0 Then
                 Dim Number As OblaTec.BW2Browser.BusinessObjects.BusinessProperty = Properties.Item("AssemblingDocument_Number")
-                If (Number.ContentType = PropertyInfo.ContentType.Number) Then
+                If (Number.ContentType = PropertyInfo.ContentType.ctManagedValue) Then
                     Dim CompanyID As Long = CLng(Properties("AssemblingDocument_Company_ID").Value)
                     ' The next number is read from the tbw2Numbers row for this company, so each
                     ' company keeps its own sequence.
@@ -105,7 +105,7 @@ Namespace Products
                 ' BW2CancelledException, so a batch run cannot mistake the refusal for success. In
                 ' both cases the status is left unchanged.
                 If Portal.Application.Interactive Then
-                    MsgBox(message, "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.OK, Nothing, "")
+                    MsgBox(message, "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Else
                     Throw New BusinessObjects.BW2CancelledException(message, Nothing)
                 End If
@@ -250,7 +250,7 @@ Namespace Products
         ''' <remarks>
         ''' Jira: 10613
         ''' </remarks>
-        <CallableAction(CallableActionMode.ManagedBySystem)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub GenerateRequisitionNotes(aci As ActionCallerInfo)
             ' An empty selection does nothing: no dialog, no query, no script.
             If aci.RelatedItemIDRange.Length > 0 Then
@@ -330,7 +330,7 @@ Namespace Products
                             dbs.AddSelect("DeletedReqNoteIds", getDeletedReqNoteIds)
                             dbs.AddDeleteItemsUnchecked(getDeletedReqNoteIds, Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64"))
                             'BEGIN M13-4215
-                            Portal.CurrentInstance.PostServerEvent(dbs, ServerEventEnum.ProductVariantDemandRemoved, "[{ForEach.ResultSet.DeletedReqNoteIds.ProductVariantDemandItem_ID}]",
+                            Portal.CurrentInstance.PostServerEvent(dbs, ServerEventEnum.DeleteEvent, "[{ForEach.ResultSet.DeletedReqNoteIds.ProductVariantDemandItem_ID}]",
                                                             CStr(Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64")), Long.MaxValue, Long.MaxValue,
                                                             "", "")
                             'END M13-4215
@@ -469,7 +469,7 @@ WHERE ProductVariant_ID = {0}",
             sql = sql & Nortavex.Business.Constants.Products.Dimensions.AssemblyOrderStatusClosed.Id
             sql = sql & " WHERE AssemblingDocument_ID=" & _assemblingDocument.ID
             dbs.AddSQL(sql)
-            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.AssemblingDocumentClosed, _assemblingDocument.ID, _assemblingDocument.BusinessObject.ID, dbs.Portal.User.ID, Long.MaxValue, "", "")
+            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, _assemblingDocument.ID, _assemblingDocument.BusinessObject.ID, dbs.Portal.User.ID, Long.MaxValue, "", "")
         End Sub
 
         Public Overrides ReadOnly Property WarehouseId As Long

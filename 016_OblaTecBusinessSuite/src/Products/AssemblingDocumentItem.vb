@@ -18,12 +18,12 @@ Namespace Products
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
             'Définit la propriété runtime permettant d'identifier si le produit est une nomenclature ou non pour l'affichage sur un sous-projet ou une ligne du document d'assemblage
-            Properties.Add("Runtime_ProductIsBOM", BusinessProperty.BusinessPropertyDataTypeEnum.dtBoolean, True, PropertyInfo.ContentType.ctNone, 0).Value = _
+            Properties.Add("Runtime_ProductIsBOM", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0).Value = _
                 Portal.Cache.GetItemBOGUID(CLng(Properties("AssemblingDocumentItem_Product_ID").Value)) = _
                 "6547eb1b-205a-4049-bed4-16413fe25f28"
 
             'Ajoute les propriétés calculées
-            Properties.Add("Runtime_TotalQuantity", BusinessProperty.BusinessPropertyDataTypeEnum.dtDecimal, True, PropertyInfo.ContentType.ctNone, 0)
+            Properties.Add("Runtime_TotalQuantity", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
             ' This must run after Runtime_TotalQuantity is added, because the refresh writes to
             ' it.
             RefreshTotalQuantity()
@@ -75,7 +75,7 @@ Namespace Products
 
 #End Region
 
-        <CallableAction(CallableActionMode.Execution)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub GenerateAssemblingOrder()
             Dim prod As BusinessItem = Nothing
             Try
@@ -93,7 +93,7 @@ Namespace Products
                 End If
 
                 'Récupère le produit reliée à cette ligne du document d'assemblage
-                prod = CType(OpenItem(productID, BusinessItem.OpenStyle.Edition, Nothing), BillOfMaterial)
+                prod = CType(OpenItem(productID, BusinessItem.OpenStyle.OpenForWrite, Nothing), BillOfMaterial)
 
                 'Récupère la quantité de la nomenclature à produire
                 Dim prodQty As Decimal = CType(Properties("AssemblingDocumentItem_Quantity").Value, Decimal)
@@ -105,7 +105,7 @@ Namespace Products
                 Dim assemblingOrderID As Long = AssemblingDocument.GenerateAssemblingOrder(prod, prodQty * docQty, companyID, companySiteID)
 
                 'Ouvre le document créé et le présente
-                Portal.OpenItem(assemblingOrderID, BusinessItem.OpenStyle.Display, Nothing).Show()
+                Portal.OpenItem(assemblingOrderID, BusinessItem.OpenStyle.OpenReadOnly, Nothing).Show()
 
             Catch ex As Exception
                 ' Any failure, including a missing product, is shown to the user instead of being

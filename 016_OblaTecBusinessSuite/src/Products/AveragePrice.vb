@@ -172,14 +172,14 @@ Namespace Products
             saveNonStockMenuItem.Enabled = False
             saveNonStockMenuItem.CustomData("RibbonProperties") = "group=prices;groupText=Prizes"
 
-            Me.Properties.Add("Runtime_FinincialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.VTLongInteger, True, Infos.PropertyInfo.ContentType.UserClassic, 0).BrowseGUID = "87aeda5d-8bc8-4eeb-aa12-5c2e18f9ba2b"
-            Me.Properties.Add("Runtime_FinancialAccount_Date", BusinessProperty.BusinessPropertyDataTypeEnum.VTDateTime, True, Infos.PropertyInfo.ContentType.UserClassic, 0).Value = Now
-            Me.Properties.Add("Runtime_FinincialAccount_Saldo", BusinessProperty.BusinessPropertyDataTypeEnum.VTDouble, True, Infos.PropertyInfo.ContentType.UserClassic, 0)
-			Me.Properties.Add("Runtime_TotalStockValue", BusinessProperty.BusinessPropertyDataTypeEnum.VTDouble, True, Infos.PropertyInfo.ContentType.UserClassic, 0)
-			Me.Properties.Add("Runtime_AccountBalance", BusinessProperty.BusinessPropertyDataTypeEnum.VTDouble, True, Infos.PropertyInfo.ContentType.UserClassic, 0)
+            Me.Properties.Add("Runtime_FinincialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = "87aeda5d-8bc8-4eeb-aa12-5c2e18f9ba2b"
+            Me.Properties.Add("Runtime_FinancialAccount_Date", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, Infos.PropertyInfo.ContentType.ctNormal, 0).Value = Now
+            Me.Properties.Add("Runtime_FinincialAccount_Saldo", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_TotalStockValue", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_AccountBalance", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
 
-			Me.Properties.Add("Runtime_CalcSettingsStockProducts", BusinessProperty.BusinessPropertyDataTypeEnum.VTText, True, Infos.PropertyInfo.ContentType.UserClassic, 0)
-			Me.Properties.Add("Runtime_CalcSettingsNonStockProducts", BusinessProperty.BusinessPropertyDataTypeEnum.VTText, True, Infos.PropertyInfo.ContentType.UserClassic, 0)
+			Me.Properties.Add("Runtime_CalcSettingsStockProducts", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+			Me.Properties.Add("Runtime_CalcSettingsNonStockProducts", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
         Protected Overrides Sub OnLayoutComplete()
@@ -239,7 +239,7 @@ Namespace Products
 							End Try
 						Catch ex As Exception
 							Portal.Trace.Log(ex, "Failed to calculate product average purchase and selling prices", Me)
-							Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+							Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
 							stockProducts = Nothing
 						End Try
 
@@ -278,7 +278,7 @@ Namespace Products
 							End Try
 						Catch ex As Exception
 							Portal.Trace.Log(ex, "Failed to calculate product average purchase and selling prices", Me)
-							Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+							Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
 							nonStockProducts = Nothing
 						End Try
                         UpdateGrid(CType(Host.Control("TGNonStockProducts"), TreeGrid), nonStockProducts)
@@ -292,7 +292,7 @@ Namespace Products
 				If Me.MsgBox("Inventory.ConfirmSavePriceInProducts", _
 						"Inventory.ConfirmSavePriceInProductsTitle", _
 						MessageBoxStyle.Question, _
-						MessageBoxButtonStyle.ConfirmYesNo, _
+						MessageBoxButtonStyle.YesNo, _
 						Nothing, _
 						"") = Forms.MessageBoxButton.Yes Then
 
@@ -302,7 +302,7 @@ Namespace Products
                     If Me.MsgBox("Inventory.ConfirmSavePriceInProducts", _
                             "Inventory.ConfirmSavePriceInProductsTitle", _
                             MessageBoxStyle.Question, _
-                            MessageBoxButtonStyle.ConfirmYesNo, _
+                            MessageBoxButtonStyle.YesNo, _
                             Nothing, _
                             "") = Forms.MessageBoxButton.Yes Then
 
@@ -326,7 +326,7 @@ Namespace Products
                             End Using
                         Catch ex As Exception
                             Portal.Trace.Log(ex, "Failed to show inventory report", Me)
-                            Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+                            Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         End Try
                     End If
                 Finally
@@ -439,7 +439,7 @@ Namespace Products
 
 					Catch ex As Exception
 						Portal.Trace.Log(ex, "Failed to visualize product average purchase and selling prices in grid", Me)
-						Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+						Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     End Try
 
                 Else
@@ -605,7 +605,7 @@ Namespace Products
                     End Using
                 Catch ex As Exception
                     Portal.Trace.Log(ex, "Failed to update product average purchase and selling prices", Me)
-                    Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+                    Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 End Try
 			End If
 		End Sub

@@ -24,7 +24,7 @@ Public Class BillOfMaterial
     Protected Overrides Sub OnCreate()
         ' The flag starts True. SetReadOnly can only turn it off, and it then stays off for the
         ' form's lifetime.
-        Me.Properties.Add("Runtime_StructureCanBeChanged", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean).Value = True
+        Me.Properties.Add("Runtime_StructureCanBeChanged", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean).Value = True
         MyBase.OnCreate()
 
         ' Starts disabled, and UpdateGridToolbar enables it on selection change.
@@ -73,7 +73,7 @@ Public Class BillOfMaterial
             ' The column is added to both the inner table and the grid only once, however often
             ' the data is refreshed.
             If tgBomLines.Columns.Exists(OpenEndForecastedQuantityColumnName) = False Then
-                tgBomLines.InnerTable.Columns.Add(OpenEndForecastedQuantityColumnName, OblaTec.BW2Global.DataTypeEnum.eDbReal)
+                tgBomLines.InnerTable.Columns.Add(OpenEndForecastedQuantityColumnName, OblaTec.BW2Global.DataTypeEnum.tDouble)
                 tgBomLines.Columns.Add(OpenEndForecastedQuantityColumnName, "", "Medium", "Stock_QuantityTotal", False, True, True)
                 ' The negative section has no minus sign, and the zero section shows blank. So
                 ' -3.5 displays as 3.5, and the initial 0 shows as an empty cell.
@@ -214,7 +214,7 @@ Public Class BillOfMaterial
     ''' <summary>
     ''' Errors are shown in a message box and are not rethrown.
     ''' </summary>
-    <CallableAction(CallableActionMode.Online)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub GenerateAssemblingOrder()
         Try
             Dim key As Long = 0
@@ -241,18 +241,18 @@ Public Class BillOfMaterial
             End If
 
             key = AssemblingDocument.GenerateAssemblingOrder(Me, 1, companyId, companySiteId)
-            Dim newItem = Portal.OpenItem(key, BusinessItem.OpenStyle.Default, Nothing)
+            Dim newItem = Portal.OpenItem(key, BusinessItem.OpenStyle.Normal, Nothing)
             ' This re-evaluates the structure lock, which counts assembling documents for this
             ' BOM.
             Me.SetReadOnly()
             newItem.Show()
 
         Catch ex As Exception
-            Me.MsgBox(ex.Message, "Error", BW2Browser.Forms.MessageBoxStyle.Exclamation, BW2Browser.Forms.MessageBoxButtonStyle.OK)
+            Me.MsgBox(ex.Message, "Error", BW2Browser.Forms.MessageBoxStyle.Exclamation, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly)
         End Try
     End Sub
 
-    <CallableAction(CallableActionMode.Online)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub CalculateAveragePurchasePriceFromParts()
         Dim sSQL(2) As String
         sSQL(0) = "SELECT DISTINCT ProductVariantCalculatedPrice_InventoryPriceCalculation_ID, " &
@@ -361,7 +361,7 @@ Public Class BillOfMaterial
         Me.Properties("ProductVariantCalculatedPrice_AveragePurchasePrice").Value = dPrice
     End Sub
 
-    <CallableAction(CallableActionMode.Online)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub CalculateAvailableStockQuantity()
         Dim dReferenceDate As Date = Date.Today
         Dim tbl As Table = Me.tgBomLines.InnerTable
@@ -386,7 +386,7 @@ Public Class BillOfMaterial
         Me.tgBomLines.Refresh()
     End Sub
 
-    <CallableAction(CallableActionMode.Online)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub CheckIfBomCanBePacked()
         ' Accepts 0 to Integer.MaxValue with default 1. Only a positive amount runs the check.
         Dim quantityToPack As Integer = BW2Browser.Application.InputInteger(Me, "AmountOfBOMToPack", 1, 0, Integer.MaxValue, "AmountOfBOMToPack", "msgbox2", Nothing)

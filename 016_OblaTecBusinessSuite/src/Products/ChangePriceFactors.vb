@@ -31,7 +31,7 @@ Public NotInheritable Class ChangePriceFactors
                         Throw New ArgumentOutOfRangeException()
                     End If
                 Catch ex As Exception
-                    Portal.CurrentInstance.Application.StartItem.MsgBox("EnterAPositiveDecimal", "BW2PropertyInvalidValueTitle", MessageBoxStyle.Error, MessageBoxButtonStyle.Ok)
+                    Portal.CurrentInstance.Application.StartItem.MsgBox("EnterAPositiveDecimal", "BW2PropertyInvalidValueTitle", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly)
                     value = -1.0D
                     rebuildFromString = True
                 End Try

@@ -176,15 +176,15 @@ Namespace Products
 			' The flags are created from the defaults, so options that do not apply to the type
 			' can never be switched on.
 			For i As Integer = 0 To GuardPropertyName.Length - 1
-				Properties.Add(GuardPropertyName(i), BusinessProperty.BusinessPropertyDataTypeEnum.[Boolean])
+				Properties.Add(GuardPropertyName(i), BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
 				With Properties(GuardPropertyName(i))
 					.ReadOnly = Not defaults(i)
 					.Value = defaults(i)
 				End With
 			Next
 
-			Properties.Add("Runtime_ShowCopiedProduct", BusinessProperty.BusinessPropertyDataTypeEnum.[Boolean])
-			Properties.Add("RuntimeEdit_Item_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.[Boolean])
+			Properties.Add("Runtime_ShowCopiedProduct", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+			Properties.Add("RuntimeEdit_Item_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
 			m_CheckedGridItems = New HashSet(Of Long)
 		End Sub
 

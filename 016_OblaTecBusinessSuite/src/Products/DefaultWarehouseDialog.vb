@@ -16,16 +16,16 @@ Public Class DefaultWarehouseDialog
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
         Dim bp As BusinessProperty
-        bp = Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongWithValueControl)
+        bp = Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
         bp.BrowseGUID = "447013a0-736b-4726-b1c9-d9bd7a97e1fa"
         bp.UserValidationRuleSQL = "Warehouse_CompanySite_ID = [{Runtime_CompanySite_ID}]"
         bp.RequiresValue = True
 
-        bp = Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongWithValueControl)
+        bp = Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
         bp.BrowseGUID = "73282322-ad0b-4ad0-a08c-4af49deee133"
         bp.RequiresValue = True
 
-        bp = Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongWithValueControl)
+        bp = Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
         bp.BrowseGUID = "148873ea-e563-40ef-9ebd-f682f95f00f3"
         bp.UserValidationRuleSQL = "CompanySite_Company_ID = [{Runtime_Company_ID}]"
         bp.RequiresValue = True
@@ -78,7 +78,7 @@ Public Class DefaultWarehouseDialog
         If e.Name = "Click" Then
             If sender.Name = "btnOk" Then
                 ' Only btnOk sets a result here.
-                Me.DialogResult = BusinessItem.BW2DialogResult.ModalResultOK
+                Me.DialogResult = BusinessItem.BW2DialogResult.OK
             End If
         End If
     End Sub

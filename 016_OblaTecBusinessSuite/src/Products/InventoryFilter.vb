@@ -43,22 +43,22 @@ Public MustInherit Class InventoryFilter
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
         Dim bp As BusinessProperty
-        bp = Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongWithValueControl)
+        bp = Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
         bp.BrowseGUID = "73282322-ad0b-4ad0-a08c-4af49deee133"
         bp.UserValidationRuleSQL = "[{SQLTemplate.Company.WhereAllowROLE(ROLE=Warehouses)}]"
         bp.RequiresValue = True
 
-        bp = Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongWithValueControl)
+        bp = Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
         bp.BrowseGUID = "148873ea-e563-40ef-9ebd-f682f95f00f3"
         ' A company or site of 0 turns off the parent filter, so entries of any permitted company
         ' are offered.
         bp.UserValidationRuleSQL = "(CompanySite_Company_ID = [{Runtime_Company_ID}] OR [{Runtime_Company_ID}] = 0) AND EXISTS (SELECT 1 FROM terpCompanies WHERE [{SQLTemplate.Company.WhereAllowROLE(ROLE=Warehouses)}] AND CompanySite_Company_ID = Company_ID)"
 
-        bp = Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongWithValueControl)
+        bp = Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
         bp.BrowseGUID = "447013a0-736b-4726-b1c9-d9bd7a97e1fa"
         bp.UserValidationRuleSQL = "(Warehouse_CompanySite_ID = [{Runtime_CompanySite_ID}] OR [{Runtime_CompanySite_ID}] = 0) AND EXISTS (SELECT 1 FROM terpCompanies WHERE [{SQLTemplate.Company.WhereAllowROLE(ROLE=Warehouses)}] AND Warehouse_Company_ID = Company_ID)"
 
-        bp = Properties.Add("Runtime_EndDate", BusinessProperty.BusinessPropertyDataTypeEnum.Date)
+        bp = Properties.Add("Runtime_EndDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate)
         bp.Value = DateTime.Now
         bp.RequiresValue = True
 
@@ -225,7 +225,7 @@ Public Class InventoryPriceCalculationFilter
 
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
-        Dim myProp As BusinessProperty = Properties.Add("Runtime_StartDate", BusinessProperty.BusinessPropertyDataTypeEnum.Date)
+        Dim myProp As BusinessProperty = Properties.Add("Runtime_StartDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate)
         ' Defaults to 1 January of the current year.
         myProp.Value = New DateTime(DateTime.Now.Year, 1, 1)
         myProp.RequiresValue = True
@@ -253,25 +253,25 @@ Public Class InventoryPriceCalculationFilter
 
                     ' A company of 0 blocks OK. Settings are saved only after every check passes.
                     If CLng(Properties("Runtime_Company_ID").Value) = 0 Then
-                        MsgBox("ErrorEnterCompany", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.Ok, Nothing, "")
+                        MsgBox("ErrorEnterCompany", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Return
                     End If
 
                     ' Comparing with Nothing tests for the Date default value, meaning the date
                     ' was never set.
                     If CDate(Properties("Runtime_EndDate").Value) = Nothing Or CDate(Properties("Runtime_StartDate").Value) = Nothing Then
-                        MsgBox("Inventory.StartEndDatesRequired", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.Ok, Nothing, "")
+                        MsgBox("Inventory.StartEndDatesRequired", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Return
                     End If
 
                     ' An end date equal to the start date is accepted.
                     If CType(Properties("Runtime_EndDate").Value, DateTime) < CDate(Properties("Runtime_StartDate").Value) Then
-                        MsgBox("ValidationRule_Activity_DateStartDateEnd", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.Ok, Nothing, "")
+                        MsgBox("ValidationRule_Activity_DateStartDateEnd", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Return
                     End If
 
                     SaveUserSettings()
-                    Me.DialogResult = BusinessObjects.BusinessItem.BW2DialogResult.ModalResultOK
+                    Me.DialogResult = BusinessObjects.BusinessItem.BW2DialogResult.OK
             End Select
         End If
     End Sub

@@ -18,9 +18,9 @@ Namespace Products
 
       ' Stock values are shown by default. The report zeroes quantities and amounts when this is
       ' turned off.
-      Dim propInfo As BusinessProperty = Me.Properties.Add("Runtime_ShowItemsOnStockInReport", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.RuntimeParam, 0)
+      Dim propInfo As BusinessProperty = Me.Properties.Add("Runtime_ShowItemsOnStockInReport", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
       propInfo.Value = True
-      Me.Properties.Add("Runtime_ShowItemsSerialNumbersInReport", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.RuntimeParam, 0)
+      Me.Properties.Add("Runtime_ShowItemsSerialNumbersInReport", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
     End Sub 'OnCreate
 
     Protected Overrides Sub OnControlEvent(sender As OblaTec.BW2Browser.Forms.Control, e As ControlEventArg)
@@ -32,12 +32,12 @@ Namespace Products
             ' OK closes the dialog only with a company and an end date. Otherwise the dialog stays
             ' open and nothing is saved.
             If CLng(Me.Properties("Runtime_Company_ID").Value) = 0 Then
-              Me.MsgBox("ErrorEnterCompany", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+              Me.MsgBox("ErrorEnterCompany", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
               Return
             End If
 
             If CDate(Me.Properties("Runtime_EndDate").Value) = Date.MinValue Then
-              Me.MsgBox("Inventory.ReportDateRequired", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+              Me.MsgBox("Inventory.ReportDateRequired", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
               Return
             End If
             ' Settings are saved only after both checks pass.

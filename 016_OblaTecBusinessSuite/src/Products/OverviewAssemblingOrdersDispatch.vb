@@ -303,7 +303,7 @@ Public Class OverviewAssemblingOrdersDispatch
             "BookToStock",
             TGDocumentsControlName,
             "Custom",
-            BusinessItem.MenuItemControllerType.NoEditable_NoDeletable)
+            BusinessItem.MenuItemControllerType.None)
 
     End Sub
 

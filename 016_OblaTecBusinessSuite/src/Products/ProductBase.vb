@@ -93,9 +93,9 @@ Public Class ProductBase
         ' These runtime currency properties start at 0 and are never stored.
         If m_IsVariant Then
             ' Runtime property to store the total in order to support e.g. Reporting Scripts (Dynamic Elements).
-            Properties.Add("Runtime_ProductVariantCalculatedPrice_Subtotal", BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, Infos.PropertyInfo.ContentType.General, 0)
-            Properties.Add("Runtime_ProductVariantCalculatedPrice_TotalCosts", BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, Infos.PropertyInfo.ContentType.General, 0)
-            Properties.Add("Runtime_ProductVariantCalculatedPrice_Price", BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True, Infos.PropertyInfo.ContentType.General, 0)
+            Properties.Add("Runtime_ProductVariantCalculatedPrice_Subtotal", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_ProductVariantCalculatedPrice_TotalCosts", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_ProductVariantCalculatedPrice_Price", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         End If
 
 
@@ -307,32 +307,32 @@ AND ProductVariantWarehouse_CompanySite_ID = {CIDs}"
                 Dim misp = sharedactions.MenuItem.Item("propertychange")
                 If boi.PropertyInfos.KeyExists("ProductVariantPrize_ID") Then
                     Dim propertychangeactions As Tools.PropertyChangeActionInfo() = {
-                        New Tools.PropertyChangeActionInfo("Product_Class_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("Product_Group_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("Product_Category_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
+                        New Tools.PropertyChangeActionInfo("Product_Class_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("Product_Group_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("Product_Category_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Sales_FinancialAccount_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Sales_Taxcode_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
+                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Sales_FinancialAccount_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Sales_Taxcode_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Purchase_FinancialAccount_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Purchase_Taxcode_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
+                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Purchase_FinancialAccount_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Purchase_Taxcode_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("Product_AllowCases", Tools.PropertyChangeActionInfo.ExpansionMode.Expanded),
+                        New Tools.PropertyChangeActionInfo("Product_AllowCases", Tools.PropertyChangeActionInfo.ExpansionMode.None),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("Product_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandedFlattened),
-                        New Tools.PropertyChangeActionInfo("Product_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandedFlattened)
+                        New Tools.PropertyChangeActionInfo("Product_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+                        New Tools.PropertyChangeActionInfo("Product_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache)
                                                           }
                     sharedactions.AddPropertyChangeActions(misp, ItemID, boi, propertychangeactions)
                 Else
                     Dim propertychangeactions As Tools.PropertyChangeActionInfo() = {
-                        New Tools.PropertyChangeActionInfo("Product_Class_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("Product_Group_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("Product_Category_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
+                        New Tools.PropertyChangeActionInfo("Product_Class_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("Product_Group_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("Product_Category_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("Product_AllowCases", Tools.PropertyChangeActionInfo.ExpansionMode.Expanded),
+                        New Tools.PropertyChangeActionInfo("Product_AllowCases", Tools.PropertyChangeActionInfo.ExpansionMode.None),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("Product_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandedFlattened),
-                        New Tools.PropertyChangeActionInfo("Product_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandedFlattened)
+                        New Tools.PropertyChangeActionInfo("Product_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+                        New Tools.PropertyChangeActionInfo("Product_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache)
                                                           }
                     sharedactions.AddPropertyChangeActions(misp, ItemID, boi, propertychangeactions)
                 End If
@@ -344,26 +344,26 @@ AND ProductVariantWarehouse_CompanySite_ID = {CIDs}"
                 Dim misp = sharedactions.MenuItem.Item("propertychange")
                 If boi.PropertyInfos.KeyExists("ProductVariantPrize_ID") Then
                     Dim propertychangeactions As Tools.PropertyChangeActionInfo() = {
-                        New Tools.PropertyChangeActionInfo("ProductVariant_Purchase_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("ProductVariant_Sales_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
+                        New Tools.PropertyChangeActionInfo("ProductVariant_Purchase_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("ProductVariant_Sales_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("ProductVariant_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandedFlattened),
-                        New Tools.PropertyChangeActionInfo("ProductVariant_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandedFlattened),
+                        New Tools.PropertyChangeActionInfo("ProductVariant_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+                        New Tools.PropertyChangeActionInfo("ProductVariant_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Sales_FinancialAccount_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Sales_Taxcode_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
+                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Sales_FinancialAccount_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Sales_Taxcode_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Purchase_FinancialAccount_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Purchase_Taxcode_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed)
+                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Purchase_FinancialAccount_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("ProductVariantPrize_Purchase_Taxcode_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None)
                                                           }
                     sharedactions.AddPropertyChangeActions(misp, ItemID, boi, propertychangeactions)
                 Else
                     Dim propertychangeactions As Tools.PropertyChangeActionInfo() = {
-                        New Tools.PropertyChangeActionInfo("ProductVariant_Purchase_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
-                        New Tools.PropertyChangeActionInfo("ProductVariant_Sales_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.Collapsed),
+                        New Tools.PropertyChangeActionInfo("ProductVariant_Purchase_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
+                        New Tools.PropertyChangeActionInfo("ProductVariant_Sales_Personnel_ID", Tools.PropertyChangeActionInfo.ExpansionMode.None),
                         New Tools.PropertyChangeActionInfo(), ' Welche Variantendaten sollen geändert werden können?
-                        New Tools.PropertyChangeActionInfo("ProductVariant_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandedFlattened),
-                        New Tools.PropertyChangeActionInfo("ProductVariant_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.ExpandedFlattened)
+                        New Tools.PropertyChangeActionInfo("ProductVariant_Priority_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+                        New Tools.PropertyChangeActionInfo("ProductVariant_Flag_Dimension_ID", Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache)
                                                           }
                     sharedactions.AddPropertyChangeActions(misp, ItemID, boi, propertychangeactions)
                 End If
@@ -640,14 +640,14 @@ AND ProductVariantWarehouse_CompanySite_ID = {CIDs}"
     ''' <summary>
     ''' Set standard warehouse to selected products
     ''' </summary>
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.[Shared])>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
     Public Shared Sub SetStandardWarehouse(aci As BW2Browser.BusinessObjects.ActionCallerInfo)
 
         ' The dialog supplies company, site and warehouse. Nothing changes unless it is closed
         ' with Saved.
         Dim bi As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.CurrentInstance.CreateItem("075f4d1b-6fb5-4a0e-8c0d-5d8dc2e74736")
 
-        If bi.ShowDialog() = BusinessSuite.BusinessSuiteBase.BW2DialogResult.Saved Then
+        If bi.ShowDialog() = BusinessSuite.BusinessSuiteBase.BW2DialogResult.OK Then
             Try
                 With Portal.CurrentInstance.Application.ProgressBarProvider
                     .ProgressBarVisible = True
@@ -666,7 +666,7 @@ AND ProductVariantWarehouse_CompanySite_ID = {CIDs}"
         bi = Nothing
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ChangesData)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.OpenForWrite)>
     Public Sub DeactivateWarehouse()
         ' Switching off is refused while the variant still has stock positions in either of the
         ' two listed statuses.
@@ -983,7 +983,7 @@ UNION
             ' ReplaceSQL fills the [{...}] placeholders, including the item ID, before the
             ' statement goes into the check.
             sql = ReplaceSQL(sql, False, Nothing, False)
-            dbs.AddCheck(BW2Global.CheckType.IsNULL, sql)
+            dbs.AddCheck(BW2Global.CheckType.Empty, sql)
             ' Resets the mark so later entries in the same script are not reported under the
             ' warehouse message.
             dbs.AddMark("")
@@ -992,7 +992,7 @@ UNION
 
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ChangesData)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.OpenForWrite)>
     Public Overridable Sub CopyProductVariant()
         ' Ermittelt die "Daten" der Produktvariante, die kopiert werden können:
 
@@ -1016,7 +1016,7 @@ UNION
             con.Execute()
 
             ' Bi aus Datenbank frisch laden
-            bi = OpenItem(bi.GUID, BusinessItem.OpenStyle.OpenStandard)
+            bi = OpenItem(bi.GUID, BusinessItem.OpenStyle.Normal)
             bi.Show()
 
         Catch ex As Exception
@@ -1033,7 +1033,7 @@ UNION
 
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ChangesData)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.OpenForWrite)>
     Public Sub CopyProductWizard()
         Dim copyWizard As BW2Browser.BusinessObjects.BusinessItem = CreateItem("c6a89145-98be-4558-887c-6a7bb8491bc6")
         copyWizard.Properties("Runtime_Item_ID").Value = ID
@@ -1041,7 +1041,7 @@ UNION
         copyWizard.Show()
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ChangesData)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.OpenForWrite)>
     Public Sub OverrideProductWizard()
         Dim overrideWizard As BW2Browser.BusinessObjects.BusinessItem = CreateItem("c576e1e8-2690-42e5-8b3c-dd6d539ff71c")
         overrideWizard.Properties("Runtime_Item_ID").Value = ID
@@ -1049,7 +1049,7 @@ UNION
         overrideWizard.Show()
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ChangesData)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.OpenForWrite)>
     Public Overridable Sub OpenDispositionView()
         Dim productVariantId As Long = 0
         If Me.Properties.Exists("ProductVariant_ID") Then productVariantId = CType(Me.Properties("ProductVariant_ID").Value, Long)
@@ -1065,7 +1065,7 @@ UNION
         End If
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.[Shared])>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
     Public Shared Sub MigrateSalesPrice(aci As BW2Browser.BusinessObjects.ActionCallerInfo)
         If Not IsActionCallerInfoCorrectForPriceMigration(aci) Then
             Return
@@ -1082,7 +1082,7 @@ UNION
         Next
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.[Shared])>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
     Public Shared Sub MigratePurchasePrice(aci As BW2Browser.BusinessObjects.ActionCallerInfo)
 
         If Not IsActionCallerInfoCorrectForPriceMigration(aci) Then
@@ -1132,12 +1132,12 @@ UNION
             Return CLng(portal.GetSQLValue("SELECT COALESCE(ProductVariant_Product_ID, Product_ID) FROM terpProductsVariants LEFT JOIN terpProducts ON ProductVariant_ID=Product_ID WHERE ProductVariant_ID=" & ProductVariant_ID))
         End If
     End Function
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ChangesData)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.OpenForWrite)>
     Public Overridable Sub ChangeProductUnit()
         ' The unit can change only while the product is not used anywhere that
         ' CanChangeProductUnit checks.
         If CanChangeProductUnit() Then
-            Dim style As BW2Browser.Forms.MessageBoxButton = BW2Browser.Forms.MessageBoxButton.None
+            Dim style As BW2Browser.Forms.MessageBoxButton = BW2Browser.Forms.MessageBoxButton.Cancel
             Dim unitId As Long = Browse(Properties("Product_Unit_ID").BrowseGUID, 0, String.Empty, String.Empty, style)
             ' A browse closed with Cancel leaves the unit as it is.
             If style <> BW2Browser.Forms.MessageBoxButton.Cancel Then
@@ -1479,7 +1479,7 @@ WHERE
             For i1 As Integer = 0 To tg.InnerTable.Columns.Count - 1
                 Dim col As BW2Browser.Tools.Column = tg.InnerTable.Columns(i1)
                 ' Both ID and BOID columns are searched for the item ID.
-                If col.DataType = BW2Global.DataTypeEnum.BOID OrElse col.DataType = BW2Global.DataTypeEnum.ItemID Then
+                If col.DataType = BW2Global.DataTypeEnum.tLong OrElse col.DataType = BW2Global.DataTypeEnum.tLong Then
                     If tg.InnerTable.GetRowIndex(ItemID, col.Name) >= 0 Then
                         NeedsRefresh = True
                         Exit For

@@ -97,7 +97,7 @@ Namespace Products
                     ' Each demoted row gets a change event so its open views pick up the cleared
                     ' flag.
                     For r As Integer = 0 To t.RowCount - 1
-                        Portal.PostServerEvent(dbs, ServerEventEnum.BusinessItemChangedRequest, CStr(t.GetValue(r, "ProductVariantAccount_ID")), CStr(Properties("ProductVariantAccount_BOID").Value), Long.MaxValue, Long.MaxValue, "", "")
+                        Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, CStr(t.GetValue(r, "ProductVariantAccount_ID")), CStr(Properties("ProductVariantAccount_BOID").Value), Long.MaxValue, Long.MaxValue, "", "")
                     Next
                 End If
             End If
@@ -124,7 +124,7 @@ Namespace Products
                 Dim t As Table = DeleteInfo.Portal.GetTableNoCacheUpdate(query)
                 If t IsNot Nothing AndAlso t.RowCount > 0 Then
                     ' The message is shown before the cancellation exception ends the delete.
-                    DeleteInfo.Portal.Application.StartItem.MsgBox("MainSupplierCannotBeDeleted", "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.Default, Nothing, "")
+                    DeleteInfo.Portal.Application.StartItem.MsgBox("MainSupplierCannotBeDeleted", "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
                     Throw New BusinessObjects.BW2CancelledException("Supplier for the product is a main supplier and cannot be deleted", Nothing)
                 End If
             End If
@@ -181,8 +181,8 @@ Namespace Products
 
         Public Shared Sub AddProductDisplayProperties(bi As BusinessSuiteBase)
             ' Both display properties are added for every item, even without a parent.
-            bi.Properties.Add("Display_Product_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, Nothing, 0).ReadOnly = True
-            bi.Properties.Add("Display_ProductVariant_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, Nothing, 0).ReadOnly = True
+            bi.Properties.Add("Display_Product_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Nothing, 0).ReadOnly = True
+            bi.Properties.Add("Display_ProductVariant_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Nothing, 0).ReadOnly = True
             If bi.Parent Is Nothing Then
                 Return
             End If

@@ -29,7 +29,7 @@ Public Class ProductVariantAccount_Purchase
 
 #End Region
 
-    <CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ManagedSave)>
+    <CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub SelectMainSupplier()
         Dim ProductVariantID As Long = Properties("ProductVariantAccount_ProductVariant_ID").Value
 
@@ -53,7 +53,7 @@ Public Class ProductVariantAccount_Purchase
 
     End Sub
 
-    <CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ManagedSave)>
+    <CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub DeleteMainSupplier()
         ' Only the flag is cleared. Demand items that point to this supplier keep that reference.
         Properties("ProductVariantAccount_MainSupplier").ManagedValue = False

@@ -257,7 +257,7 @@ Namespace Products
             Catalog.AddCatalogPreview(Catalogs.Export.Dialog.DialogType.CD, sharedactions, ItemID, boi)
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.FromCode)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)>
         Public Sub CopyProductFamily()
             ' Every write goes into one DBScript inside a transaction, and nothing reaches the
             ' database until dbs.Execute at the end. A failure before that point leaves no partial
@@ -286,7 +286,7 @@ Namespace Products
                 dbs.AddBeginTransaction()
                 dbs.AddCommitAllTransactionsOnExecute()
 
-                Dim biSource As BusinessItem = Me.OpenItem(iDestinationItemID, lItemBOID, BusinessItem.OpenStyle.ForQuery)
+                Dim biSource As BusinessItem = Me.OpenItem(iDestinationItemID, lItemBOID, BusinessItem.OpenStyle.OpenReadOnly)
 
                 ' The destination takes all properties from the source. Only the code is
                 ' overwritten, so two families never share a code through this copy.
@@ -353,7 +353,7 @@ Namespace Products
             End Try
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.FromCode)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)>
         Public Sub CopyProductFamilyWizard()
             Dim cpi As BusinessItem = Me.CreateItem("028715fc-c55a-47b3-ac4c-f12bcd7e37b2")
 
@@ -392,9 +392,9 @@ Namespace Products
 
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
-            Me.Properties.Add("Runtime_CopyAttributes", BusinessProperty.BusinessPropertyDataTypeEnum.Checkbox, True, PropertyInfo.ContentType.OnlyValue)
-            Me.Properties.Add("Runtime_CopyVariantsRelations", BusinessProperty.BusinessPropertyDataTypeEnum.Checkbox, True, PropertyInfo.ContentType.OnlyValue)
-            Me.Properties.Add("Runtime_CopyDocuments", BusinessProperty.BusinessPropertyDataTypeEnum.Checkbox, True, PropertyInfo.ContentType.OnlyValue)
+            Me.Properties.Add("Runtime_CopyAttributes", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal)
+            Me.Properties.Add("Runtime_CopyVariantsRelations", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal)
+            Me.Properties.Add("Runtime_CopyDocuments", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal)
 
             ' The properties are added with True and then overridden, so only attributes are
             ' copied by default. Variant relations and documents are off.
@@ -441,12 +441,12 @@ Namespace Products
             End If
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.ChangeByUser)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
         Public Shared Sub ChangeOverheadFactor(aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
             ChangePriceFactors.ChangeAFactor(aci, "ProductVariantCalculatedPrice_OverheadFactor")
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.ChangeByUser)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
         Public Shared Sub ChangeProfitFactor(aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
             ChangePriceFactors.ChangeAFactor(aci, "ProductVariantCalculatedPrice_ProfitFactor")
         End Sub
@@ -467,8 +467,8 @@ Namespace Products
                 Else
                     ' Invisible containers stay invisible. Every other level is lowered to
                     ' ReadOnly while the item is read-only.
-                    If Me.ReadOnly AndAlso e.Argument("ProtectionLevel") <> OblaTec.BW2Browser.Forms.RoleProtector.ProtectionLevel.Invisible Then
-                        e.Argument("ProtectionLevel") = OblaTec.BW2Browser.Forms.RoleProtector.ProtectionLevel.ReadOnly
+                    If Me.ReadOnly AndAlso e.Argument("ProtectionLevel") <> OblaTec.BW2Browser.Forms.RoleProtector.ProtectionLevel.FullProtection Then
+                        e.Argument("ProtectionLevel") = OblaTec.BW2Browser.Forms.RoleProtector.ProtectionLevel.Read
                     End If
                 End If
             End If
@@ -486,9 +486,9 @@ Namespace Products
             ' become read-only runtime properties shown from the parent product.
             If Not boi.PropertyInfos.KeyExists("Product_Sales_Unit_ID") Then
                 'puede ser desde que se copien los datos del producto.
-                Me.Properties.Add("Product_Unit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.ListOfValues, True, PropertyInfo.ContentType.OnlyValue).ReadOnly = True
-                Me.Properties.Add("Product_Sales_Unit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.ListOfValues, True, PropertyInfo.ContentType.OnlyValue).ReadOnly = True
-                Me.Properties.Add("Product_Purchase_Unit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.ListOfValues, True, PropertyInfo.ContentType.OnlyValue).ReadOnly = True
+                Me.Properties.Add("Product_Unit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal).ReadOnly = True
+                Me.Properties.Add("Product_Sales_Unit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal).ReadOnly = True
+                Me.Properties.Add("Product_Purchase_Unit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal).ReadOnly = True
                 ' Only new variants copy the units from the parent. Saved variants get them from
                 ' the query added in OnOpenItemInternal.
                 If Me.ID = 0 AndAlso Me.Parent IsNot Nothing AndAlso Me.Parent.Properties.Exists("Product_Unit_ID") Then
@@ -523,12 +523,12 @@ Namespace Products
             End If
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.ChangeByUser)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
         Public Shared Sub ChangeOverheadFactor(aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
             ChangePriceFactors.ChangeAFactor(aci, "ProductVariantCalculatedPrice_OverheadFactor")
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.ChangeByUser)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
         Public Shared Sub ChangeProfitFactor(aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
             ChangePriceFactors.ChangeAFactor(aci, "ProductVariantCalculatedPrice_ProfitFactor")
         End Sub

@@ -25,7 +25,7 @@ Public Class ContinuousProject
 
     <CallableAction()>
     Sub ConvertToProject()
-        If Me.ActionCallerInfo.IsToInvokeMsgBox("ConvertContinuousProjectToProjectQuestion", Me.BusinessObject.CurrentCaption & ": " & CStr(Me.Properties("Project_Name").Value), MessageBoxStyle.YesNo) Then
+        If Me.ActionCallerInfo.IsToInvokeMsgBox("ConvertContinuousProjectToProjectQuestion", Me.BusinessObject.CurrentCaption & ": " & CStr(Me.Properties("Project_Name").Value), MessageBoxStyle.Question) Then
             Using dbs As DBScript = Portal.CreateDBScript
                 ' The transaction is committed when Execute runs at the end, so the project
                 ' conversion, the date update and the task conversion apply together.

@@ -19,13 +19,13 @@ Public Class CopyProjectWizard
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
 
-        Me.Properties.Add("Runtime_CopyTasks", BusinessProperty.BusinessPropertyDataTypeEnum.Bool)
-        Me.Properties.Add("Runtime_CopyPersonnels", BusinessProperty.BusinessPropertyDataTypeEnum.Bool)
-        Me.Properties.Add("Runtime_CopyConditions", BusinessProperty.BusinessPropertyDataTypeEnum.Bool)
-        Me.Properties.Add("Runtime_CopyProjectRelations", BusinessProperty.BusinessPropertyDataTypeEnum.Bool)
-        Me.Properties.Add("Runtime_CopyCampaignAccounts", BusinessProperty.BusinessPropertyDataTypeEnum.Bool)
-        Me.Properties.Add("Runtime_CopyCampaignTemplates", BusinessProperty.BusinessPropertyDataTypeEnum.Bool)
-        Me.Properties.Add("Runtime_CopyServiceItems", BusinessProperty.BusinessPropertyDataTypeEnum.Bool)
+        Me.Properties.Add("Runtime_CopyTasks", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+        Me.Properties.Add("Runtime_CopyPersonnels", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+        Me.Properties.Add("Runtime_CopyConditions", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+        Me.Properties.Add("Runtime_CopyProjectRelations", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+        Me.Properties.Add("Runtime_CopyCampaignAccounts", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+        Me.Properties.Add("Runtime_CopyCampaignTemplates", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+        Me.Properties.Add("Runtime_CopyServiceItems", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
         ' A stored preference wins. Otherwise the option starts checked, except service items,
         ' which start unchecked. Relations have no stored setting because they are forced on
         ' below.

@@ -204,7 +204,7 @@ Public MustInherit Class GanttController
     End Sub
 
     Protected Sub ShowSecurityException(ByVal ex As BW2SecurityException)
-        m_biOwner.MsgBox(ex.Message, "SecurityException", OblaTec.BW2Browser.Forms.MessageBoxStyle.Stop, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+        m_biOwner.MsgBox(ex.Message, "SecurityException", OblaTec.BW2Browser.Forms.MessageBoxStyle.Critical, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
     End Sub
     ''' <summary>
     ''' Toont een exception
@@ -213,9 +213,9 @@ Public MustInherit Class GanttController
 
         ' Solution developers see the raw exception text; everyone else gets only promptKey.
         If m_biOwner.Host.Container.App.Portal.User.IsSolutionDeveloper Then
-            m_biOwner.MsgBox(ex.Message, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Error, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+            m_biOwner.MsgBox(ex.Message, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Critical, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
         Else
-            m_biOwner.MsgBox(promptKey, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Error, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+            m_biOwner.MsgBox(promptKey, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Critical, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
         End If
     End Sub
 

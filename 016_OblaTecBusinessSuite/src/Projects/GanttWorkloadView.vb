@@ -382,15 +382,15 @@ Namespace Projects
 
             Dim table = New OblaTec.BW2Browser.Tools.Table
 
-            table.Columns.Add("StartDate", OblaTec.BW2Global.DataTypeEnum.Date)
-            table.Columns.Add("EndDate", OblaTec.BW2Global.DataTypeEnum.Date)
-            table.Columns.Add("WorkTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("WorkCalanderTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("PlannedTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("AvailableWorkTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("AppointmentsTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("MaxLoadFactor", OblaTec.BW2Global.DataTypeEnum.Double)
-            table.Columns.Add("InfiniteLoadFactor", OblaTec.BW2Global.DataTypeEnum.Double)
+            table.Columns.Add("StartDate", OblaTec.BW2Global.DataTypeEnum.tDate)
+            table.Columns.Add("EndDate", OblaTec.BW2Global.DataTypeEnum.tDate)
+            table.Columns.Add("WorkTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("WorkCalanderTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("PlannedTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("AvailableWorkTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("AppointmentsTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("MaxLoadFactor", OblaTec.BW2Global.DataTypeEnum.tDouble)
+            table.Columns.Add("InfiniteLoadFactor", OblaTec.BW2Global.DataTypeEnum.tDouble)
 
             table.Rows.Add(workTimes.Length)
 

@@ -33,7 +33,7 @@ Public Class Opportunity
 
     <CallableAction()>
     Sub ConvertToProject()
-        If Me.ActionCallerInfo.IsToInvokeMsgBox("ConvertToProjectQuestion", Me.BusinessObject.CurrentCaption & ": " & CStr(Me.Properties("Project_Name").Value), MessageBoxStyle.YesNo) Then
+        If Me.ActionCallerInfo.IsToInvokeMsgBox("ConvertToProjectQuestion", Me.BusinessObject.CurrentCaption & ": " & CStr(Me.Properties("Project_Name").Value), MessageBoxStyle.Question) Then
             Using dbs As DBScript = Portal.CreateDBScript
                 dbs.AddBeginTransaction()
                 dbs.AddCommitAllTransactionsOnExecute()
@@ -55,7 +55,7 @@ Public Class Opportunity
 
     <CallableAction()>
     Sub ConvertToConstructionProject()
-        If Me.ActionCallerInfo.IsToInvokeMsgBox("ConvertToConstructionProjectQuestion", Me.BusinessObject.CurrentCaption & ": " & CStr(Me.Properties("Project_Name").Value), MessageBoxStyle.YesNo) Then
+        If Me.ActionCallerInfo.IsToInvokeMsgBox("ConvertToConstructionProjectQuestion", Me.BusinessObject.CurrentCaption & ": " & CStr(Me.Properties("Project_Name").Value), MessageBoxStyle.Question) Then
             Using dbs As DBScript = Portal.CreateDBScript
                 dbs.AddBeginTransaction()
                 dbs.AddCommitAllTransactionsOnExecute()

@@ -217,7 +217,7 @@ Namespace Projects
                     ' Inside the "NoProjectManagerRights" mark, this check fails the whole save
                     ' unless the query returns the project ID, so only the project's managers can
                     ' link a partner.
-                    dbs.AddCheck(CheckType.EqualOrFail, sqlOriginal)
+                    dbs.AddCheck(CheckType.NonEmpty, sqlOriginal)
 
                     ' Clearing the mark keeps later commands in the script from being reported
                     ' under the rights failure.

@@ -129,8 +129,8 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 
-			Properties.Add("ProjectManagement_IsMember", BusinessProperty.BusinessPropertyDataTypeEnum.[Boolean], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("ProjectManagement_IsManager", BusinessProperty.BusinessPropertyDataTypeEnum.[Boolean], True, PropertyInfo.ContentType.Standard)
+			Properties.Add("ProjectManagement_IsMember", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("ProjectManagement_IsManager", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal)
 
 			' New projects start with the user as member and manager, base currency and rates of
 			' 1. Notifications are suppressed so the currency handlers do not recompute budgets
@@ -156,24 +156,24 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 
 			' Runtime values are not persisted. They are filled from the budget data or copied
 			' from the Project_Budget_* fields.
-			Properties.Add("Runtime_BudgetHours", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("Runtime_BudgetAccountedHours", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("Runtime_BudgetClearableHours", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
+			Properties.Add("Runtime_BudgetHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_BudgetAccountedHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_BudgetClearableHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
 
-			Properties.Add("Runtime_CostAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("Runtime_ClearableAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("Runtime_ProjectCostsAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
+			Properties.Add("Runtime_CostAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_ClearableAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_ProjectCostsAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
 
-			Properties.Add("Runtime_CostAmountsPercent", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("Runtime_ClearableAmountsPercent", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
+			Properties.Add("Runtime_CostAmountsPercent", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_ClearableAmountsPercent", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
 
-			Properties.Add("Runtime_ServiceHours", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("Runtime_ServiceAccountedHours", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("Runtime_ServiceClearableHours", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
+			Properties.Add("Runtime_ServiceHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_ServiceAccountedHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_ServiceClearableHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
 
-			Properties.Add("Runtime_PurchaseAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("Runtime_SalesAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
-			Properties.Add("Runtime_OfferedAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.[Decimal], True, PropertyInfo.ContentType.Standard)
+			Properties.Add("Runtime_PurchaseAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_SalesAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_OfferedAmounts", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal)
 
 			InitMemberButtons()
 		End Sub
@@ -244,7 +244,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 							Not Host.Page("ContainerManager", "PageServiceTypes").CurrentCaption.Contains("(") Then
 							cancel = True
 							Me.Host.Container("ContainerManager").SetActivePage("PageServiceTypes")
-							Me.MsgBox("ServiceTypeNeeded", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing)
+							Me.MsgBox("ServiceTypeNeeded", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing)
 						End If
 
 					Catch e As Exception
@@ -310,21 +310,21 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 					New PropertyChangeActionInfo("Project_Account_ID"),
 					New PropertyChangeActionInfo("Project_AccountContact_ID", True),
 					New PropertyChangeActionInfo(),
-					New PropertyChangeActionInfo("Project_Group_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Expanded),
-					New PropertyChangeActionInfo("Project_Type_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Expanded),
+					New PropertyChangeActionInfo("Project_Group_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+					New PropertyChangeActionInfo("Project_Type_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
 					New PropertyChangeActionInfo(),
-					New PropertyChangeActionInfo("Project_Status_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Expanded),
-					New PropertyChangeActionInfo("Project_AllowCases", PropertyChangeActionInfo.ExpansionMode.Expanded),
+					New PropertyChangeActionInfo("Project_Status_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+					New PropertyChangeActionInfo("Project_AllowCases", PropertyChangeActionInfo.ExpansionMode.None),
 					New PropertyChangeActionInfo(),
-					New PropertyChangeActionInfo("Project_Company_ID", PropertyChangeActionInfo.ExpansionMode.Expanded),
-					New PropertyChangeActionInfo("Project_CompanySite_ID", PropertyChangeActionInfo.ExpansionMode.Expanded),
+					New PropertyChangeActionInfo("Project_Company_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+					New PropertyChangeActionInfo("Project_CompanySite_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
 					New PropertyChangeActionInfo(),
-					New PropertyChangeActionInfo("Project_ProfitCenter_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Expanded),
-					New PropertyChangeActionInfo("Project_BusinessUnit_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.Expanded),
-					New PropertyChangeActionInfo("Project_CostUnit_ID", PropertyChangeActionInfo.ExpansionMode.Expanded),
+					New PropertyChangeActionInfo("Project_ProfitCenter_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+					New PropertyChangeActionInfo("Project_BusinessUnit_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
+					New PropertyChangeActionInfo("Project_CostUnit_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache),
 					New PropertyChangeActionInfo(),
-					New PropertyChangeActionInfo("Project_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.ImageOnly),
-					New PropertyChangeActionInfo("Project_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.ImageOnly)})
+					New PropertyChangeActionInfo("Project_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None),
+					New PropertyChangeActionInfo("Project_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.None)})
 				sharedactions.AddSeparatorToMenu(menu)
 
 			Else
@@ -371,8 +371,8 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 					'modify protection level
 					If Me.ReadOnly OrElse (Not CBool(Properties("ProjectManagement_IsManager").Value) AndAlso
 					   Not Portal.User.IsAdmin) Then
-						If CByte(e.Argument("ProtectionLevel")) <> RoleProtector.ProtectionLevel.None Then
-							e.Argument("ProtectionLevel") = RoleProtector.ProtectionLevel.Shown
+						If CByte(e.Argument("ProtectionLevel")) <> RoleProtector.ProtectionLevel.FullProtection Then
+							e.Argument("ProtectionLevel") = RoleProtector.ProtectionLevel.Read
 						End If
 					End If
 				End If
@@ -523,12 +523,12 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 								Dim truncatedCr As Decimal = Math.Round(cr, 9)
 								If cr <> truncatedCr Then
 									Dim msg As String = String.Format(GetCaptionByKey("CurrencyRateWillBeTruncated"), 9)
-									MsgBox(msg, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing)
+									MsgBox(msg, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing)
 								End If
 								ChangeCurrency(currId, truncatedCr)
 							End If
 						Else    'not numeric => gives error message and exits
-							MsgBox("ValueIsNotNumeric", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing)
+							MsgBox("ValueIsNotNumeric", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing)
 							Exit Sub
 						End If
 					End If
@@ -539,7 +539,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 			End If
 		End Sub
 
-		<CallableAction(BW2Browser.BusinessObjects.CallableActionMode.OfferedSelection)>
+		<CallableAction(BW2Browser.BusinessObjects.CallableActionMode.SharedAction)>
 		Public Shared Sub GenerateInvoices(ByVal aci As ActionCallerInfo)
 			Dim projectItem As BusinessItem = Nothing
 			If TypeOf aci.CallingObject Is BusinessItem Then
@@ -580,7 +580,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 				  ' Each project is loaded fresh from the server and closed even when invoicing
 				  ' throws. An exception ends the loop, so later projects are not invoiced.
 				  For Each projectId In aci.RelatedItemIDRange
-					  Dim project As ProjectBase = DirectCast(Portal.CurrentInstance.OpenItem(projectId, BusinessItem.OpenStyle.LoadFromServer), ProjectBase)
+					  Dim project As ProjectBase = DirectCast(Portal.CurrentInstance.OpenItem(projectId, BusinessItem.OpenStyle.Normal), ProjectBase)
 					  Try
 						  invoicing.ExecutePeriodicalInvoicing(project)
 					  Finally
@@ -592,7 +592,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 			  End Sub)
 		End Sub
 
-		<CallableAction(CallableActionMode.OfferedSelection)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub GenerateActivities(ByVal aci As ActionCallerInfo)
 			' An empty selection does nothing.
 			If aci.RelatedItemIDRange.Length > 0 Then
@@ -695,7 +695,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 					For r As Integer = 0 To tb.RowCount - 1
 						Dim sID As Long = CLng(tb.GetValue(r, "Service_ID"))
 						Dim sBOID As Long = CLng(tb.GetValue(r, "Service_BOID"))
-						Dim bi = OpenItem(sID, sBOID, BusinessItem.OpenStyle.LockedForUpdate)
+						Dim bi = OpenItem(sID, sBOID, BusinessItem.OpenStyle.OpenForWrite)
 						Try
 
 							Dim oldPrice As Decimal = bi.Properties("Service_Prize").ValueAsDecimal
@@ -733,7 +733,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 					For r As Integer = 0 To tb.RowCount - 1
 						Dim budgetId = CLng(tb.GetValue(r, "Budget_ID"))
 						Dim budgetBoid = CLng(tb.GetValue(r, "Budget_BOID"))
-						Dim budget = CType(OpenItem(budgetId, budgetBoid, BusinessItem.OpenStyle.LockedForUpdate), BudgetProject)
+						Dim budget = CType(OpenItem(budgetId, budgetBoid, BusinessItem.OpenStyle.OpenForWrite), BudgetProject)
 						Try
 							budget.Properties("Budget_Currency_ID").ManagedValue = currID
 							budget.Properties("Budget_Input_CurrencyRate").ManagedValue = rate
@@ -758,7 +758,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 				Try : Me.Close() : Catch : End Try
 			Catch ex As Exception
 				Try
-					Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing)
+					Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing)
 					Me.Close()
 				Catch
 
@@ -1004,7 +1004,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 						End If
 						If CInt(GetSQLValue(sql.ToString())) > 0 Then
 							cancel = True
-							MsgBox("NoChangeOfCompanyCurrencyPossible", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing)
+							MsgBox("NoChangeOfCompanyCurrencyPossible", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing)
 						End If
 					End If
 				Case "Project_BudgetPerTask"
@@ -1013,7 +1013,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 					' task budget.
 					If ID <> 0 AndAlso CBool(NewValue) AndAlso CInt(GetSQLValue("SELECT COUNT(*) FROM terpServices WHERE Service_Project_ID = " & CStr(ID) & " AND Service_ProjectTask_ID IS NULL AND Service_BOID = " & CStr(Portal.GetItemIDbyGUID("faf108a1-c9cc-4d42-9357-e8021cd5dad1")))) > 0 Then
 						cancel = True
-						MsgBox("BudgetPerTaskIsNotAllowed", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing)
+						MsgBox("BudgetPerTaskIsNotAllowed", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing)
 					End If
 			End Select
 		End Sub
@@ -1420,7 +1420,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 		Private Function IsEnabled() As Boolean
 			If [ReadOnly] Then
 				Return False
-			ElseIf Host.Protection = RoleProtector.ProtectionLevel.Shown Then
+			ElseIf Host.Protection = RoleProtector.ProtectionLevel.Read Then
 				Return False
 			ElseIf Me.Locked AndAlso Not Me.Reserved Then
 				Return False

@@ -51,7 +51,7 @@ Namespace Projects
                         ' always has an owner.
                         Dim deleteBI = If(DeleteInfo.GetCallingBusinessItem(), DeleteInfo.Portal.Application.StartItem)
 
-                        deleteBI.MsgBox("NonClosedServicesPresent", "DeleteServiceType", OblaTec.BW2Browser.Forms.MessageBoxStyle.Information, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+                        deleteBI.MsgBox("NonClosedServicesPresent", "DeleteServiceType", OblaTec.BW2Browser.Forms.MessageBoxStyle.Information, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
 
                         ' The deletion is postponed, not cancelled.
                         DeleteInfo.DeleteLater(ItemID, BOI.ID)

@@ -82,7 +82,7 @@ Public Class Bauproject
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.Synchronous)>
+	<CallableAction(CallableActionMode.None)>
 	Public Sub ConvertToOpportunity()
 		' Nothing changes unless the user confirms.
 		If ActionCallerInfo.IsToInvokeMsgBox("ConvertToOpportunityQuestion", BusinessObject.CurrentCaption & ": " & CStr(Properties("Project_Name").Value)) Then

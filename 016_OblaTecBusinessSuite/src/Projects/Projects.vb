@@ -22,7 +22,7 @@ Namespace Projects
                     sSQL = ReplaceSQL(sSQL, False, Nothing, False)
                     'Make sure we don;t add self as manager check...
                     sSQL = sSQL.Replace("ProjectPersonnel_IsManager=1", "ProjectPersonnel_IsManager=1 AND ProjectPersonnel_ID <> " & OblaTec.BW2Browser.BusinessObjects.ResolveID.FromGuid(dbs, Me.GUID))
-                    dbs.AddCheck(CheckType.DataExists, sSQL)
+                    dbs.AddCheck(CheckType.NonEmpty, sSQL)
                     dbs.AddMark("")
                 End If
             End If
@@ -34,7 +34,7 @@ Namespace Projects
             ' The count includes the row being saved, so one matching row is normal. Two or more
             ' return a row, and NoDataExists then fails the save as a duplicate assignment.
             sSQL &= " HAVING COUNT(ProjectPersonnel_ID) > 1 "
-            dbs.AddCheck(CheckType.NoDataExists, sSQL)
+            dbs.AddCheck(CheckType.Empty, sSQL)
             dbs.AddMark("")
 
         End Sub
@@ -98,7 +98,7 @@ Namespace Projects.Tasks
             ' Dates are regenerated only when the budget hours changed and the parent task is
             ' still open.
             If Visible AndAlso Properties("ProjectTaskPersonnel_Budget_Hours").HasChanged AndAlso Me.Parent IsNot Nothing AndAlso Not Me.Parent.IsClosed Then
-                Portal.PostLocalServerEvent(dbs, ServerEventEnum.DateGenerationRequired, Me.Parent.ID, _
+                Portal.PostLocalServerEvent(dbs, ServerEventEnum.UpdateEvent, Me.Parent.ID, _
                                      Portal.User.ID, Long.MaxValue, Long.MaxValue, "", "")
             End If
         End Sub
@@ -158,7 +158,7 @@ Namespace Projects.Tasks
 
             Dim projectID = CType(Me.Properties("ProjectTaskGap_Project_ID").Value, Long)
             ' Posted on every save, keyed as "<id>:Project", e.g. "42:Project".
-            Portal.PostServerEvent(dbs, ServerEventEnum.ProjectUpdated, projectID, _
+            Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, projectID, _
                             Long.MinValue, Long.MaxValue, Long.MaxValue, CStr(projectID) & ":Project", "")
         End Sub
     End Class

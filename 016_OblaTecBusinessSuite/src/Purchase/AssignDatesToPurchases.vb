@@ -33,9 +33,9 @@ Public Class AssignDatesToPurchases
         ' Menu -----------------------------------------------------------------
         Menus.Add("MySaveAndClose", "AssignDatesAndSafe", "Disk", "")
         ' Properties -----------------------------------------------------------------
-        Properties.Add("Runtime_ReleaseDate", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, BW2Browser.Infos.PropertyInfo.ContentType.Default, 0)
+        Properties.Add("Runtime_ReleaseDate", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
         ' Unlike the demand options, neither date is given an initial value here.
-        Properties.Add("Runtime_DeliveryDate", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, BW2Browser.Infos.PropertyInfo.ContentType.Default, 0)
+        Properties.Add("Runtime_DeliveryDate", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
     End Sub
 
     Protected Overrides Sub OnFillToolBar()

@@ -33,8 +33,8 @@ Public Class DemandsToPurchaseOrders
         ' Menu -----------------------------------------------------------------
         Menus.Add("MySaveAndClose", "CreateOrders", "Disk", "")
         ' Properties -----------------------------------------------------------------
-        Properties.Add("Runtime_SameArticlesSummarize", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, BW2Browser.Infos.PropertyInfo.ContentType.Default, 0)
-        Properties.Add("Runtime_LotSizesConsider", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, BW2Browser.Infos.PropertyInfo.ContentType.Default, 0)
+        Properties.Add("Runtime_SameArticlesSummarize", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Properties.Add("Runtime_LotSizesConsider", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
         ' Initialize ----------------------------------------
         Properties("Runtime_SameArticlesSummarize").Value = True
         ' Both options start switched on, so equal articles are summarized and lot sizes are

@@ -63,13 +63,13 @@ Namespace Purchase
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 			Properties.Add("Runtime_XML",
-				   BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0)
+				   BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 			Properties.Add("Runtime_Account_ID",
-				   BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, PropertyInfo.ContentType.None, 0)
+				   BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 			Properties.Add("Runtime_Activity_ID",
-				   BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, PropertyInfo.ContentType.None, 0)
+				   BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 			Properties.Add("Runtime_Attachment_ID",
-				   BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, PropertyInfo.ContentType.None, 0)
+				   BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 
 			'Menu
 			Menus.Add("SelectCompany", "SelectCompany", "Browse_Form")
@@ -187,26 +187,26 @@ Namespace Purchase
 			Dim ht As Table = headerTreeGrid.InnerTable
 			Dim lt As Table = linesTreeGrid.InnerTable
 			'Header TreeGrid (Table name: TGHeader)
-			ht.Columns.Add("Field_Id", DataTypeEnum.Int64)
-			ht.Columns.Add("Field_Name", DataTypeEnum.String)
-			ht.Columns.Add("Field_Code", DataTypeEnum.String)
-			ht.Columns.Add("Field_ParsedValue", DataTypeEnum.String)
-			ht.Columns.Add("Field_SelectedValue", DataTypeEnum.String)
+			ht.Columns.Add("Field_Id", DataTypeEnum.tLong)
+			ht.Columns.Add("Field_Name", DataTypeEnum.tString)
+			ht.Columns.Add("Field_Code", DataTypeEnum.tString)
+			ht.Columns.Add("Field_ParsedValue", DataTypeEnum.tString)
+			ht.Columns.Add("Field_SelectedValue", DataTypeEnum.tString)
 
 			'Lines TreeGrid (Table name: TGLines)
-			lt.Columns.Add("Field_Id", DataTypeEnum.Int64)
-			lt.Columns.Add("Field_ProductCode", DataTypeEnum.String)
-			lt.Columns.Add("Field_ProductVariantCode", DataTypeEnum.String)
-			lt.Columns.Add("Field_Product_Id", DataTypeEnum.Int64)
-			lt.Columns.Add("Field_ProductVariant_Id", DataTypeEnum.Int64)
-			lt.Columns.Add("Field_UnitCode", DataTypeEnum.String)
-			lt.Columns.Add("Field_Quantity", DataTypeEnum.Float)
-			lt.Columns.Add("Field_Prize", DataTypeEnum.Float)
-			lt.Columns.Add("Field_DiscountPercent", DataTypeEnum.Float)
-			lt.Columns.Add("Field_Amount", DataTypeEnum.Float)
-			lt.Columns.Add("Field_AmountTax", DataTypeEnum.Float)
-			lt.Columns.Add("Field_TaxPercent", DataTypeEnum.Float)
-			lt.Columns.Add("Field_Text", DataTypeEnum.String)
+			lt.Columns.Add("Field_Id", DataTypeEnum.tLong)
+			lt.Columns.Add("Field_ProductCode", DataTypeEnum.tString)
+			lt.Columns.Add("Field_ProductVariantCode", DataTypeEnum.tString)
+			lt.Columns.Add("Field_Product_Id", DataTypeEnum.tLong)
+			lt.Columns.Add("Field_ProductVariant_Id", DataTypeEnum.tLong)
+			lt.Columns.Add("Field_UnitCode", DataTypeEnum.tString)
+			lt.Columns.Add("Field_Quantity", DataTypeEnum.tDouble)
+			lt.Columns.Add("Field_Prize", DataTypeEnum.tDouble)
+			lt.Columns.Add("Field_DiscountPercent", DataTypeEnum.tDouble)
+			lt.Columns.Add("Field_Amount", DataTypeEnum.tDouble)
+			lt.Columns.Add("Field_AmountTax", DataTypeEnum.tDouble)
+			lt.Columns.Add("Field_TaxPercent", DataTypeEnum.tDouble)
+			lt.Columns.Add("Field_Text", DataTypeEnum.tString)
 
 		End Sub
 
@@ -461,7 +461,7 @@ Namespace Purchase
 				Throw New LocalizableException("ProductVariantFieldEmpty")
 			End If
 			' documentAttachment is required for creation of e-invoices
-			Dim documentAttachment As Global.OblaTec.BusinessSuite.Documents.DocumentBase = Portal.OpenTypedItem(Of Global.OblaTec.BusinessSuite.Documents.DocumentBase)(m_AttachmentId, Nortavex.Business.Constants.DocumentManagement.Objects.Document.Id, BusinessObjects.BusinessItem.OpenStyle.SilentBackgroundRW)
+			Dim documentAttachment As Global.OblaTec.BusinessSuite.Documents.DocumentBase = Portal.OpenTypedItem(Of Global.OblaTec.BusinessSuite.Documents.DocumentBase)(m_AttachmentId, Nortavex.Business.Constants.DocumentManagement.Objects.Document.Id, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
 
 			Dim importLog = New List(Of LocalizableMessage)
 			Try
@@ -574,7 +574,7 @@ Namespace Purchase
 
 				End Using
 				If document IsNot Nothing Then
-					document = CType(Portal.OpenItem(document.GUID, BusinessObjects.BusinessItem.OpenStyle.ShowForeground), Documents.DocumentBase)
+					document = CType(Portal.OpenItem(document.GUID, BusinessObjects.BusinessItem.OpenStyle.Normal), Documents.DocumentBase)
 					document.Show()
 					' Compared after reload, using the stored totals. A mismatch only adds to the
 					' notification; the document stays.
@@ -771,7 +771,7 @@ Namespace Purchase
 				If Not existentProductVariantsOfAccount.Contains(productVariantId) Then
 					' The opened item is the product variant, used as parent for the new relation
 					' item. It is closed in Finally whether or not creating the relation succeeds.
-					Dim accountBI = Portal.OpenItem(productVariantId, BusinessObjects.BusinessItem.OpenStyle.SilentBackgroundRW, Nothing)
+					Dim accountBI = Portal.OpenItem(productVariantId, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Nothing)
 					Try
 						Dim accountProductVariantBi As BusinessItem = accountBI.CreateItem("7c5b1469-dffa-403d-8ef6-a6b96958d963")
 						' lineIndex indexes m_Data.Rows and ProductVariants together. This relies

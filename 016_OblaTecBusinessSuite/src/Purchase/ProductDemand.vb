@@ -210,7 +210,7 @@ Public Class ProductDemand
             " AND ProductVariantDemandItem_Status_Dimension_ID <> " & SalesPurchaseBase.DemandItemStatus.ID.Ordered
             DeleteInfo.AdditionalDBScript.AddSQL(sSQL)
             ' The status update goes to the server event in the delete script.
-            BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.NotifyDeletion, ItemID, BOI.ID, BOI.Portal.User.ID, Long.MaxValue)
+            BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.DeleteEvent, ItemID, BOI.ID, BOI.Portal.User.ID, Long.MaxValue)
 
         End If
     End Sub
@@ -242,7 +242,7 @@ Public Class ProductDemand
                                     "ItemSecuritySetting_Item_ID = Account_ID AND " & _
                                     "ItemSecuritySetting_BOID = " & Portal.GetItemIDbyGUID("cb143c50-ef3d-4b04-aafa-86d00e311519") & ")"
 
-                    dbs.AddCheck(CheckType.Permission, sCheck)
+                    dbs.AddCheck(CheckType.Empty, sCheck)
                     dbs.AddMark()
 
                 End If
@@ -265,7 +265,7 @@ Public Class ProductDemand
                                     "ItemSecuritySetting_Item_ID = Product_ID AND " & _
                                     "ItemSecuritySetting_BOID = " & Portal.GetItemIDbyGUID("cb143c50-ef3d-4b04-aafa-86d00e311519") & ")"
 
-                    dbs.AddCheck(CheckType.Permission, sCheck)
+                    dbs.AddCheck(CheckType.Empty, sCheck)
                     dbs.AddMark()
 
                 End If
@@ -282,7 +282,7 @@ Public Class ProductDemand
                                 "Warehouse_ID = " & lWarehouse & " AND " & _
                                 "Warehouse_CompanySite_ID <> " & CLng(Properties("ProductVariantDemandItem_CompanySite_ID").Value)
 
-                    dbs.AddCheck(CheckType.Permission, sCheck)
+                    dbs.AddCheck(CheckType.Empty, sCheck)
                     dbs.AddMark()
 
                 End If

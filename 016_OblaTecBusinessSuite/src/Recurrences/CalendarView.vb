@@ -874,7 +874,7 @@ Public Class CalendarView
                                         ex.Message),
                           "Prime",
                           BW2Browser.Forms.MessageBoxStyle.Critical,
-                          BW2Browser.Forms.MessageBoxButtonStyle.OK,
+                          BW2Browser.Forms.MessageBoxButtonStyle.OKOnly,
                           Nothing,
                           "")
                 Throw

@@ -56,7 +56,7 @@ Namespace Reports
                 If showCopy Then
                     ' The created item is already closed into the script, so the copy is reopened
                     ' by GUID to show it.
-                    Me.Portal.OpenItem(Clone.GUID, BusinessItem.OpenStyle.OPEN_DEFAULT).Show()
+                    Me.Portal.OpenItem(Clone.GUID, BusinessItem.OpenStyle.Normal).Show()
                 End If
 
             Finally

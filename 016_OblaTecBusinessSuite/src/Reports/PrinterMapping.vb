@@ -16,9 +16,9 @@ Namespace Reports
 
             ' These runtime properties carry the found setting ID, the serialized page settings
             ' and the scope from load, through the setup button, to save.
-            Properties.Add("Runtime_PrinterSetting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.PROPERTY_LONG, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Business)
-            Properties.Add("Runtime_PrinterSetting_PageSettingsStream", BusinessProperty.BusinessPropertyDataTypeEnum.PROPERTY_STRING, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Business).MustNotSave = False
-            Properties.Add("Runtime_PrinterSetting_ApplyToAll", BusinessProperty.BusinessPropertyDataTypeEnum.PROPERTY_BOOLEAN, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Business).MustNotSave = False
+            Properties.Add("Runtime_PrinterSetting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("Runtime_PrinterSetting_PageSettingsStream", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal).MustNotSave = False
+            Properties.Add("Runtime_PrinterSetting_ApplyToAll", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal).MustNotSave = False
 
             ' A new mapping has no setting rows to look up, so the runtime properties keep their
             ' defaults.
@@ -169,9 +169,9 @@ ORDER BY PrinterSetting_ComputerName DESC")
 
                     If blnSaveOnLocalSetting Then
                         ' The existing row is opened exclusively before its stream is overwritten.
-                        PrinterSettingsItem = Me.OpenItem(intLocalPrinterSettingID, BusinessItem.OpenStyle.OPEN_EXCLUSIVE)
+                        PrinterSettingsItem = Me.OpenItem(intLocalPrinterSettingID, BusinessItem.OpenStyle.OpenForWrite)
                     Else
-                        PrinterSettingsItem = Me.OpenItem(intGeneralSettingID, BusinessItem.OpenStyle.OPEN_EXCLUSIVE)
+                        PrinterSettingsItem = Me.OpenItem(intGeneralSettingID, BusinessItem.OpenStyle.OpenForWrite)
                     End If
                     PrinterSettingsItem.Properties("PrinterSetting_PageSettingsStream").Value = Me.Properties("Runtime_PrinterSetting_PageSettingsStream").Value
 
@@ -199,7 +199,7 @@ ORDER BY PrinterSetting_ComputerName DESC")
                 If LocalPrinterSettingExists > 0 Then
                     ' The message box defaults to No. Any other answer throws
                     ' BW2CancelledException, which stops the deletion.
-                    If DeleteInfo.Portal.Application.StartItem.MsgBox("AskDeleteLocalPrinterSettings", "Delete", MessageBoxStyle.BOX_YES_NO, MessageBoxButtonStyle.BUTTON_NO) <> MessageBoxButton.BUTTON_NO Then
+                    If DeleteInfo.Portal.Application.StartItem.MsgBox("AskDeleteLocalPrinterSettings", "Delete", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo) <> MessageBoxButton.No Then
                         Throw New OblaTec.BW2Browser.BusinessObjects.BW2CancelledException("User cancelled", Nothing)
                     End If
                 End If

@@ -32,7 +32,7 @@ Namespace Reports
             Catch exc As Exception
                 ' Unreadable stored XML is shown and logged, and the dialog still opens, just
                 ' without it.
-                Portal.CurrentInstance.Application.StartItem.MsgBox(exc.Message, "Prime", Forms.MessageBoxStyle.BOX_OK, Forms.MessageBoxButtonStyle.BUTTON_OK)
+                Portal.CurrentInstance.Application.StartItem.MsgBox(exc.Message, "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.OKOnly)
                 Portal.CurrentInstance.Trace.Log(exc, Me)
                 xmlConfig = String.Empty
             Finally
@@ -64,7 +64,7 @@ Namespace Reports
             Catch exc As Exception
                 ' A serialization error is shown and logged. HasChanged is still False, so the
                 ' caller keeps its previous value.
-                Portal.CurrentInstance.Application.StartItem.MsgBox(exc.Message, "Prime", Forms.MessageBoxStyle.BOX_OK, Forms.MessageBoxButtonStyle.BUTTON_OK)
+                Portal.CurrentInstance.Application.StartItem.MsgBox(exc.Message, "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.OKOnly)
                 Portal.CurrentInstance.Trace.Log(exc, Me)
             Finally
                 If stringWriter IsNot Nothing Then

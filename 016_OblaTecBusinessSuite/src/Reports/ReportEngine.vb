@@ -1263,7 +1263,7 @@ Namespace Reports
                             Dim settings As String = CStr(pm.Properties("Runtime_PrinterSetting_PageSettingsStream").Value)
                             If String.IsNullOrEmpty(settings) Then
                                 Dim mapName As String = CType(pm.Properties("PrinterMapping_Name").Value, String)
-                                BusinessItem.MsgBox(String.Format(GetCaptionByKey("PrintErrorNoLocalPrinterSettingsForMappingName"), mapName), "PrinterError", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                                BusinessItem.MsgBox(String.Format(GetCaptionByKey("PrintErrorNoLocalPrinterSettingsForMappingName"), mapName), "PrinterError", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                                 Return False
                             Else
                                 tmp.firstPageSettings = settings
@@ -1283,7 +1283,7 @@ Namespace Reports
                             Dim settings As String = CStr(pm.Properties("Runtime_PrinterSetting_PageSettingsStream").Value)
                             If String.IsNullOrEmpty(settings) Then
                                 Dim mapName As String = CType(pm.Properties("PrinterMapping_Name").Value, String)
-                                BusinessItem.MsgBox(String.Format(GetCaptionByKey("PrintErrorNoLocalPrinterSettingsForMappingName"), mapName), "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                                BusinessItem.MsgBox(String.Format(GetCaptionByKey("PrintErrorNoLocalPrinterSettingsForMappingName"), mapName), "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                                 Return False
                             Else
                                 tmp.nextPageSettings = settings
@@ -1313,7 +1313,7 @@ Namespace Reports
                 End If
                 Return defaultSettings
             Catch ex As Exception
-                Portal.CurrentInstance.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                Portal.CurrentInstance.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Portal.CurrentInstance.Trace.Log(ex)
             Finally
                 If sr IsNot Nothing Then
@@ -1847,7 +1847,7 @@ Namespace Reports
                 End Select
             End If
             If NoDataFound Then
-                Me.BusinessItem.MsgBox("ReportPreviewNoDataChosen", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                Me.BusinessItem.MsgBox("ReportPreviewNoDataChosen", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Else
                 If Me.Type = ReportType.ActiveReport Then
                     Me.FillTemplateInfos()

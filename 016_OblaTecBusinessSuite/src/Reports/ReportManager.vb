@@ -186,7 +186,7 @@ Namespace Reports
                 Dim Item As DefinitionBase = Nothing
 
                 Try
-                    Item = CType(BItem.OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.ForceEditMode), DefinitionBase)
+                    Item = CType(BItem.OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite), DefinitionBase)
 
                     Dim metaType As ReportEngine.ReportType = ReportEngine.GetReportType(BItem.Portal.GetItemBOGUID(ReportID))
                     ' When uploading the new layout we have to remove the LayoutDocumentInfos connected to the SerialDocumentTemplate, in order to prevent those to point to another document with the same GUID.
@@ -240,7 +240,7 @@ Namespace Reports
                 Dim Item As BusinessObjects.BusinessItem = Nothing
 
                 Try
-                    Item = BItem.OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.ForceWriteMode)
+                    Item = BItem.OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
 
                     Dim LockUser As Long
                     LockUser = Item.Properties("Report_Lock_User_ID").Value
@@ -287,7 +287,7 @@ Namespace Reports
             Dim Item As BusinessObjects.BusinessItem = Nothing
 
             Try
-                Item = OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.ForceEditMode)
+                Item = OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
 
                 Item.Properties("Report_Lock_User_ID").Value = Nothing
                 Item.Save()
@@ -320,7 +320,7 @@ Namespace Reports
 
             Try
                 Dim SourceItem As BusinessObjects.BusinessItem
-                SourceItem = OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.ForceEditMode)
+                SourceItem = OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
                 ItemCopy = SourceItem.CreateItemCopy()
                 SourceItem.Close()
                 ' The copy must not inherit the source's lock holder.
@@ -351,7 +351,7 @@ Namespace Reports
                     'Check lock...
                     Dim Item As BusinessObjects.BusinessItem = Nothing
                     Try
-                        Item = OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.ForceReadMode)
+                        Item = OpenItem(ReportID, BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly)
                         Dim LockUser As Long
                         LockUser = Item.Properties("Report_Lock_User_ID").Value
                         ' A lock held by the current user does not block deletion.

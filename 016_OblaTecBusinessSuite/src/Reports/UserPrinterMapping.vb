@@ -191,7 +191,7 @@ Namespace Reports
 
 
 				'Offset X
-				Dim pX = Me.Properties.Add("PrinterOffsetX_" & printerStr, BusinessProperty.BusinessPropertyDataTypeEnum.FloatingPoint, True)
+				Dim pX = Me.Properties.Add("PrinterOffsetX_" & printerStr, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 				' Stored in thousandths, so "1500" loads as 1.5; empty or non-numeric text leaves
 				' the property unset.
 				Dim PrnOffsetX As String = Me.Portal.User.GetPlattformSetting("PrinterMapping.OffsetX." & printerStr)
@@ -201,7 +201,7 @@ Namespace Reports
 				pX = Nothing
 
 				'Offset Y
-				Dim pY = Me.Properties.Add("PrinterOffsetY_" & printerStr, BusinessProperty.BusinessPropertyDataTypeEnum.FloatingPoint, True)
+				Dim pY = Me.Properties.Add("PrinterOffsetY_" & printerStr, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 				Dim PrnOffsetY As String = Me.Portal.User.GetPlattformSetting("PrinterMapping.OffsetY." & printerStr)
 				If Not PrnOffsetY = "" AndAlso IsNumeric(PrnOffsetY) Then
 					pY.Value = CDec(PrnOffsetY) / 1000D
@@ -243,7 +243,7 @@ Namespace Reports
 			For Each xElem In printerCodes
 				codes(j) = xElem
 				captions(j) = GetCaptionByKey(codes(j))
-				Dim bp As BusinessProperty = Properties.Add("PrinterName_" & codes(j), BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
+				Dim bp As BusinessProperty = Properties.Add("PrinterName_" & codes(j), BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 				' Each code gets its own copy of the list; only PRT_ uses li itself.
 				bp.ListItems = CType(li.Clone, BW2Browser.Tools.ListItems)
 				Dim prnName As String = Portal.User.GetPlattformSetting("PrinterMapping." & codes(j))
@@ -261,7 +261,7 @@ Namespace Reports
 			Array.Copy(codes, 0, codes, 1, codes.Length - 1)
 			codes(0) = "PRT_"
 
-			Dim firstBp As BusinessProperty = Properties.Add("PrinterName_" & codes(0), BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
+			Dim firstBp As BusinessProperty = Properties.Add("PrinterName_" & codes(0), BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 			firstBp.ListItems = li
 			Dim firstPrn As String = Portal.User.GetPlattformSetting("PrinterMapping." & codes(0))
 			firstBp.ManagedValue = firstPrn

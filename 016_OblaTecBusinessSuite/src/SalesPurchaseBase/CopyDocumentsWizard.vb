@@ -18,15 +18,15 @@ Namespace SalesPurchaseBase
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
             ' The account must be set before OK succeeds; the project may stay empty.
-            With Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
+            With Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
                 .BrowseGUID = Nortavex.Business.Constants.Accounts.Groups.Accounts.Guid
                 .RequiresValue = True
             End With
-            With Properties.Add("Runtime_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
+            With Properties.Add("Runtime_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
                 .BrowseGUID = Nortavex.Business.Constants.Projects.Groups.Projects.Guid
                 .RequiresValue = False
             End With
-            Properties.Add("Runtime_RecalculatePrices", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
+            Properties.Add("Runtime_RecalculatePrices", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
         Protected Overrides Sub OnControlEvent(ByVal sender As BW2Browser.Forms.Control, ByVal e As BW2Browser.Forms.ControlEventArg)

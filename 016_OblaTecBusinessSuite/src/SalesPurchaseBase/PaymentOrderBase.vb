@@ -72,9 +72,9 @@ Namespace SalesPurchaseBase
 			MyBase.OnCreate()
 
 			' Runtime-only values, each starting at 0.
-			Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True, PropertyInfo.ContentType.None, 0)
-			Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True, PropertyInfo.ContentType.None, 0)
-			Properties.Add("Runtime_Currency_ExchangeRate", BusinessProperty.BusinessPropertyDataTypeEnum.Double, True, PropertyInfo.ContentType.None, 0)
+			Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Runtime_Currency_ExchangeRate", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
 			Menus.Add("ConfirmPaymentOrderItem", "ConfirmPaymentOrderItem", "PurchaseAdd", "")
 		End Sub
 
@@ -183,7 +183,7 @@ Namespace SalesPurchaseBase
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.ManualOnly)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub Confirm()
 			ConfirmPaymentOrderLinesInteractive()
 		End Sub
@@ -258,7 +258,7 @@ AND {5}PaymentOrderItem_Status IN (
 		End Sub
 
 
-		<CallableAction(CallableActionMode.BackgroundProcessSecure)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub LoadStatusReport(ByVal aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
 			Dim ofd As New OpenFileDialog()
 			ofd.AddExtension = True
@@ -311,7 +311,7 @@ AND {5}PaymentOrderItem_Status IN (
 			UpdateToolBar()
 		End Sub
 
-		<CallableAction(CallableActionMode.ManualOnly)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SetDocumentStatus_Released()
 			' Changing the status locks the date through OnPropertyChanged. The following Save
 			' then sees the status change and reschedules the EBICS send job.
@@ -320,7 +320,7 @@ AND {5}PaymentOrderItem_Status IN (
 			Save()
 		End Sub
 
-		<CallableAction(CallableActionMode.BackgroundProcessSecure)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub ExportFiles(ByVal aci As BusinessObjects.ActionCallerInfo)
 			' Without selected IDs or a calling item there is nothing to export.
 			If aci.RelatedItemIDRange Is Nothing OrElse aci.RelatedItemIDRange.Length = 0 OrElse aci.GetCallingBusinessItem(False) Is Nothing Then Return
@@ -347,7 +347,7 @@ AND {5}PaymentOrderItem_Status IN (
 				Dim fileName As String = Nothing
 				Dim order As BusinessItem = Nothing
 				Try
-					order = p.OpenItem(orderId, BusinessItem.OpenStyle.Secure, Nothing)
+					order = p.OpenItem(orderId, BusinessItem.OpenStyle.Normal, Nothing)
 					fileName = CStr(order.Properties("PaymentOrder_FileName").Value)
 					File.WriteAllText(Path.Combine(exportFolder, fileName), CStr(order.Properties("PaymentOrder_File").Value))
 					' The export date is set only on the first export. A re-export keeps it and
@@ -380,7 +380,7 @@ AND {5}PaymentOrderItem_Status IN (
 			If errorBuilder.Length > 0 Then aci.GetCallingBusinessItem(False).ShowInformation(Of IInteractive)(errorBuilder.ToString(), "Prime", True, Nothing)
 		End Sub
 
-		<CallableAction(CallableActionMode.ManualOnly)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub DownloadEbicsOrderStatus()
 			' Status reports can be requested only for ISO 20022 payment files.
 			If Properties("PaymentOrder_PaymentFile_Type_Dimension_ID").ValueAsInt64 <> Constants.Finance.Dimensions.PaymentFileTypeIso20022.Id Then
@@ -427,7 +427,7 @@ AND {5}PaymentOrderItem_Status IN (
 						' state.
 						s.AddMark("EbicsConnectorParamsXML")
 						Dim sWhere = "SELECT 1 " & " FROM [terpEbicsPaymentOrdersSyncStates] " & " WHERE EbicsPaymentOrderSyncState_ExternalConnector_ID=" & nEbicsExternalConnectorId & " AND NOT EbicsPaymentOrderSyncState_EbicsTransaction_ID IS NULL"
-						s.AddCheck(CheckType.NotExists, sWhere)
+						s.AddCheck(CheckType.Empty, sWhere)
 						' Clearing the mark means later failures carry no key and are rethrown
 						' unchanged in the handler.
 						s.AddMark("")

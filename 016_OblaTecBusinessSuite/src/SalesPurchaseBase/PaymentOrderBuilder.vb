@@ -355,7 +355,7 @@ WHERE BankAccount_ID = {bankAccount}")
                 Dim invoiceItem As BusinessItem
                 Try
 
-                    invoiceItem = portal.OpenItem(document.Id, BusinessItem.OpenStyle.FullItem, Nothing)
+                    invoiceItem = portal.OpenItem(document.Id, BusinessItem.OpenStyle.Normal, Nothing)
 
                     'Rechnung in Status aendern   
                     invoiceItem.Properties(prefix & "Document_PaymentOrder_ID").ManagedValue = resolveItemId

@@ -16,7 +16,7 @@ Namespace SalesPurchaseBase
                 ' here and is only logged.
                 Dim sourceID As Int64 = aci.RelatedItemIDRange(0)
 
-                iaSource = Portal.CurrentInstance.OpenItem(sourceID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.SecureRead, Nothing)
+                iaSource = Portal.CurrentInstance.OpenItem(sourceID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing)
                 Dim defaultPaymentDate As Date = iaSource.Properties(Prefix & "PaymentOrderItem_InstructionDate").Value
                 Dim paymentDate As Date = OblaTec.BW2Browser.Application.InputDate(iaSource, "Date", defaultPaymentDate, Date.MinValue, Date.MaxValue, "Prime", "msgbox2", Nothing)
                 iaSource.Close()
@@ -25,7 +25,7 @@ Namespace SalesPurchaseBase
                 ' Orders are saved one at a time. A failure stops the loop, earlier orders stay
                 ' saved, and Finally closes the failing one unsaved.
                 For Each paymentOrderItemID As Int64 In aci.RelatedItemIDRange
-                    iaSource = Portal.CurrentInstance.OpenItem(paymentOrderItemID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Edit, Nothing)
+                    iaSource = Portal.CurrentInstance.OpenItem(paymentOrderItemID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Nothing)
                     iaSource.Properties(Prefix & "PaymentOrderItem_PaymentDate").ManagedValue = paymentDate
                     iaSource.SaveAndClose()
                 Next
@@ -44,7 +44,7 @@ Namespace SalesPurchaseBase
 
                 Dim sourceID As Int64 = aci.RelatedItemIDRange(0)
 
-                iaSource = Portal.CurrentInstance.OpenItem(sourceID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.SecureRead, Nothing)
+                iaSource = Portal.CurrentInstance.OpenItem(sourceID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing)
                 Dim exchangeRate As Decimal = 1
                 ' Only a single selection defaults to its stored rate; several orders default to
                 ' 1, as does a stored rate of 0.
@@ -58,7 +58,7 @@ Namespace SalesPurchaseBase
                 ' A result of Decimal.MinValue stops before any order is changed.
                 If finalExchangeRate = Decimal.MinValue Then Return
                 For Each paymentOrderItemID As Int64 In aci.RelatedItemIDRange
-                    iaSource = Portal.CurrentInstance.OpenItem(paymentOrderItemID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Edit, Nothing)
+                    iaSource = Portal.CurrentInstance.OpenItem(paymentOrderItemID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Nothing)
                     iaSource.Properties(Prefix & "PaymentOrderItem_CurrencyRate").ManagedValue = finalExchangeRate
                     iaSource.SaveAndClose()
                 Next

@@ -93,7 +93,7 @@ Namespace SalesPurchaseBase
             MyBase.OnCreate()
             Me.Menus.Add("TransferDocuments", "AddCredDocuments", "AccountChart", "")
             Me.Menus.Add("AddToPaymentOrder", "AddToPaymentOrder", "AddItem", "")
-            Me.Properties.Add("Runtime_DateValue", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, PropertyInfo.ContentType.Standard, 0)
+            Me.Properties.Add("Runtime_DateValue", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("Runtime_DateValue").Value = Date.Today
             Me.Menus.Add("DateValueLeft", "ValueDate", "backward", "")
             Me.Menus.Add("DateValueRight", "ValueDate", "forward", "")
@@ -372,13 +372,13 @@ Namespace SalesPurchaseBase
             With dataTable
                 If initColumns Then
                     If Not .Columns.Exists(m_Prefix & "Document_AmountWithDiscount") Then
-                        .Columns.Add(m_Prefix & "Document_AmountWithDiscount", DataTypeEnum.Double)
+                        .Columns.Add(m_Prefix & "Document_AmountWithDiscount", DataTypeEnum.tDouble)
                     End If
                     If Not .Columns.Exists(m_Prefix & "Document_Discount") Then
-                        .Columns.Add(m_Prefix & "Document_Discount", DataTypeEnum.Double)
+                        .Columns.Add(m_Prefix & "Document_Discount", DataTypeEnum.tDouble)
                     End If
                     If Not .Columns.Exists(m_Prefix & "Document_SkontoDate") Then
-                        .Columns.Add(m_Prefix & "Document_SkontoDate", DataTypeEnum.Date)
+                        .Columns.Add(m_Prefix & "Document_SkontoDate", DataTypeEnum.tDate)
                     End If
                 End If
 
@@ -428,7 +428,7 @@ Namespace SalesPurchaseBase
             ' be set and saved.
             If bi.IsJustCreated OrElse bi.ID <> 0 Then
                 If bi.IsClosed Then
-                    bi = OpenItem(bi.ID, BusinessItem.OpenStyle.OpenForEditing, Nothing)
+                    bi = OpenItem(bi.ID, BusinessItem.OpenStyle.OpenForWrite, Nothing)
                 End If
                 ' Recorded so the draft is deleted on close unless it is transferred or removed
                 ' first.
@@ -490,13 +490,13 @@ Namespace SalesPurchaseBase
                 ' Exactly one company must be selected, because the bank account browse is
                 ' filtered by it. A selection with no rows also gives a count of 0 and stops here.
                 If companyIdHash.Count <> 1 Then
-                    MsgBox("NotPossibleWithDifferentCompanies", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                    MsgBox("NotPossibleWithDifferentCompanies", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     Return
                 End If
 
                 ' Documents that use the cash account cannot be given another bank account.
                 If bankAccountBoidHash.ContainsKey(Portal.GetItemIDbyGUID("ca137548-5879-4f58-993a-1c7f40233115")) Then
-                    MsgBox("NotPossibleWithCashAccounts", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                    MsgBox("NotPossibleWithCashAccounts", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     Return
                 End If
 
@@ -516,7 +516,7 @@ Namespace SalesPurchaseBase
                     Using script As DBScript = Portal.CreateDBScript
                         script.AddBeginTransaction()
                         script.AddCommitAllTransactionsOnExecute()
-                        Dim items() As BusinessItem = Portal.OpenItems(docIds, subBoi, BusinessItem.OpenStyle.OpenForEditing, Nothing, Nothing)
+                        Dim items() As BusinessItem = Portal.OpenItems(docIds, subBoi, BusinessItem.OpenStyle.OpenForWrite, Nothing, Nothing)
                         ' Set only after every item has been opened for editing. An error before
                         ' that point is reported as locked documents, and an error after it as a
                         ' failed change.
@@ -526,19 +526,19 @@ Namespace SalesPurchaseBase
                             bi.SaveAndCloseToDBScript(script, False)
                         Next
                         script.Execute()
-                        MsgBox("SuccessfulChangeBankAccount", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                        MsgBox("SuccessfulChangeBankAccount", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     End Using 'DBScript script
                 Catch ex As Exception
                     If lockedDocs Then
-                        MsgBox("ErrorOnChangeBankAccount", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                        MsgBox("ErrorOnChangeBankAccount", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     Else
-                        MsgBox("DocumentsLocked", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                        MsgBox("DocumentsLocked", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     End If
                 End Try
 
             Catch ex As Exception
                 Portal.Trace.Log(ex, Me)
-                MsgBox("ErrorOnChangeBankAccount", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                MsgBox("ErrorOnChangeBankAccount", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
             End Try
         End Sub
 
@@ -578,9 +578,9 @@ Namespace SalesPurchaseBase
                     End If
                 Next
                 PaymentDocuments = New Dictionary(Of Long, PaymentOrderLineData)
-                MsgBox("PaymentOrdersCreatedSuccessfully", "Prime", MessageBoxStyle.None, MessageBoxButtonStyle.OK, Nothing, "")
+                MsgBox("PaymentOrdersCreatedSuccessfully", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Else
-                MsgBox("PaymentOrdersNotCreated", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                MsgBox("PaymentOrdersNotCreated", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
             End If
             DirectCast(Host.Control("TreeGridSearchResult"), TreeGrid).RefreshData()
         End Sub
@@ -722,16 +722,16 @@ Namespace SalesPurchaseBase
 
         Protected Sub PreviewDocuments()
             Me.Totals = New Table()
-            Me.Totals.Columns.Add(String.Concat(m_Prefix, "Document_Currency_ID"), DataTypeEnum.String)
-            Me.Totals.Columns.Add(String.Concat(m_Prefix, "Document_ID"), DataTypeEnum.String)
-            Me.Totals.Columns.Add(String.Concat(m_Prefix, "Document_Account_ID"), DataTypeEnum.String)
+            Me.Totals.Columns.Add(String.Concat(m_Prefix, "Document_Currency_ID"), DataTypeEnum.tString)
+            Me.Totals.Columns.Add(String.Concat(m_Prefix, "Document_ID"), DataTypeEnum.tString)
+            Me.Totals.Columns.Add(String.Concat(m_Prefix, "Document_Account_ID"), DataTypeEnum.tString)
             Me.Totals.Columns.Add(String.Concat(m_Prefix, "Document_Number"))
             Me.Totals.Columns.Add("BankAccount")
-            Me.Totals.Columns.Add("AmountTotal", DataTypeEnum.Double)
-            Me.Totals.Columns.Add("IsCashAccount", DataTypeEnum.Boolean)
-            Me.Totals.Columns.Add("PaymentDate", DataTypeEnum.Date)
-            Me.Totals.Columns.Add("OriginalInvoiceAmount", DataTypeEnum.Double)
-            Me.Totals.Columns.Add("RelatedDocumentsAmount", DataTypeEnum.Double)
+            Me.Totals.Columns.Add("AmountTotal", DataTypeEnum.tDouble)
+            Me.Totals.Columns.Add("IsCashAccount", DataTypeEnum.tBoolean)
+            Me.Totals.Columns.Add("PaymentDate", DataTypeEnum.tDate)
+            Me.Totals.Columns.Add("OriginalInvoiceAmount", DataTypeEnum.tDouble)
+            Me.Totals.Columns.Add("RelatedDocumentsAmount", DataTypeEnum.tDouble)
 
             Dim cashAccountId As Long = Portal.GetItemIDbyGUID("ca137548-5879-4f58-993a-1c7f40233115")
 

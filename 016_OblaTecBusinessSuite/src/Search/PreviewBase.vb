@@ -75,8 +75,8 @@ Namespace Search
     Protected Overrides Sub OnCreate()
       MyBase.OnCreate()
 
-      Properties.Add(HtmlDetailsPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.HTML, True, PropertyInfo.ContentType.None, 0)
-      Properties.Add(HtmlTitlePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.HTML, True, PropertyInfo.ContentType.None, 0)
+      Properties.Add(HtmlDetailsPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add(HtmlTitlePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
       Dim mi As MenuItem = Me.Menus.Add("CurrentAttachments", "NoDocuments", "attachment", "")
       mi.AllowDropDown = True
@@ -406,7 +406,7 @@ Namespace Search
         If Key.StartsWith("OpenAttachment:") Then
           If button = System.Windows.Forms.MouseButtons.Left Then
             Dim boks() As String = Split(Key, ":")
-            Dim attachmentItem As AttachmentItem = DirectCast(OpenItem(CLng(boks(1)), CLng(boks(2)), OpenStyle.Hidden), AttachmentItem)
+            Dim attachmentItem As AttachmentItem = DirectCast(OpenItem(CLng(boks(1)), CLng(boks(2)), OpenStyle.Normal), AttachmentItem)
             attachmentItem.OpenDocumentCopy()
             attachmentItem.BusinessItem.Close()
           End If

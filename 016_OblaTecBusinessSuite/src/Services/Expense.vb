@@ -1081,7 +1081,7 @@ Namespace Services
         ''' get a message and nothing changes. Saving comes before SetReadOnly so the lock reflects
         ''' the saved status.
         ''' </summary>
-        <CallableAction(CallableActionMode.Undefined)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetStatusRejected()
 
             If Not HasExpensePart Then
@@ -1094,7 +1094,7 @@ Namespace Services
                     Save()
                     SetReadOnly()
                 Else
-                    MsgBox("OnlyManagerCanApprove", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                    MsgBox("OnlyManagerCanApprove", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 End If
 
             Else
@@ -1106,7 +1106,7 @@ Namespace Services
         ''' <summary>
         ''' No check on the current status.
         ''' </summary>
-        <CallableAction(CallableActionMode.Undefined)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetStatusSubmitted()
             If Not HasExpensePart Then
                 Throw New InvalidOperationException("Can not change expenditure status for expense without expenditure part")
@@ -1119,7 +1119,7 @@ Namespace Services
         ''' <summary>
         ''' Records the approver and date but leaves the status dimension unchanged.
         ''' </summary>
-        <CallableAction(CallableActionMode.Undefined)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetStatusApproved()
             If Not HasExpensePart Then
                 Throw New InvalidOperationException("Can not change expenditure status for expense without expenditure part")
@@ -1132,7 +1132,7 @@ Namespace Services
                     Save()
                     SetReadOnly()
                 Else
-                    MsgBox("OnlyManagerCanApprove", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                    MsgBox("OnlyManagerCanApprove", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 End If
             Else
                 Throw New InvalidOperationException("Wrong current expense status")
@@ -1165,7 +1165,7 @@ Namespace Services
         ''' Allowed only from Submitted, with no financial transfer and no expense report. Clears
         ''' any approval.
         ''' </summary>
-        <CallableAction(CallableActionMode.Undefined)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetStatusInProcess()
             If Not HasExpensePart Then
                 Throw New InvalidOperationException("Can not change expenditure status for expense without expenditure part")
@@ -1190,7 +1190,7 @@ Namespace Services
         End Sub
 
 
-        <CallableAction(CallableActionMode.Undefined)>
+        <CallableAction(CallableActionMode.None)>
         Public Overrides Sub SetStateToClosedManually()
             ' With a project, admins, project managers and assistants may close it; without one,
             ' admins and the employee's managers may.

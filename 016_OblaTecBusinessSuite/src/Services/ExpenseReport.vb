@@ -203,7 +203,7 @@ Namespace Services
 							' With an interactive UI the user gets a message. Without one the
 							' exception reports the cancellation to the caller.
 							If (Portal.Application.Interactive And Portal.Application.OnWinFormsUIThread) Then
-								MyBase.MsgBox(MsgKey, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+								MyBase.MsgBox(MsgKey, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
 							Else
 								Throw New BW2CancelledException(MsgKey, Nothing)
 							End If
@@ -232,7 +232,7 @@ Namespace Services
 				End If
 			End If
 
-			If Host.BusinessItem.MsgBox(MsgKey, "BW2ItemDeleteTitle", MessageBoxStyle.QuestionWithoutCancel, MessageBoxButtonStyle.YesNo, Nothing, "") = MessageBoxButton.Yes Then
+			If Host.BusinessItem.MsgBox(MsgKey, "BW2ItemDeleteTitle", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, Nothing, "") = MessageBoxButton.Yes Then
                 Dim IDs As Long() = TG.GetSelectedIDs()
 
                 Dim bi As BusinessItem = Nothing
@@ -244,7 +244,7 @@ Namespace Services
                             ' Each expense is locked exclusively while it is changed. bi holds
                             ' only the latest one, so the Finally block closes the item that was
                             ' open when an exception occurred.
-                            bi = MyBase.OpenItem(IDs(i), BusinessItem.OpenStyle.ExclusiveLock, Nothing)
+                            bi = MyBase.OpenItem(IDs(i), BusinessItem.OpenStyle.OpenForWrite, Nothing)
                             bi.Properties.ItemByName("Expense_ExpenseReport_ID").ManagedValue = Nothing
                             bi.Properties.ItemByName("Expense_Status_Dimension_ID").ManagedValue = CustomerServices.Dimensions.ExpenseStatusSubmitted.Id
                             bi.SaveAndCloseToDBScript(DBS, False)
@@ -255,7 +255,7 @@ Namespace Services
 				Catch ex As PelriVexException
 					' The server exception's Mark is used as a caption key for the message shown.
 					Dim sMark As String = CStr(ex.Mark)
-					Me.MsgBox(MyBase.GetCaptionByKey(sMark), "DeleteException", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.Ok, Nothing, "")
+					Me.MsgBox(MyBase.GetCaptionByKey(sMark), "DeleteException", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				Finally
 					If bi IsNot Nothing AndAlso Not bi.IsClosed Then bi.Close()
 					' Locks are refreshed whether or not the deletion succeeded.
@@ -474,7 +474,7 @@ Namespace Services
 
 #Region "Callable Actions"
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub ReportExpenses()
             If CLng(Me.Properties.ItemByName("PurchaseDocument_Status_Dimension_ID").Value) = CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id Then
                 Dim bi As BusinessItem = Me.CreateItem(CustomerServices.Objects.ReportExpensesWizard.Guid, False)
@@ -497,7 +497,7 @@ Namespace Services
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetStatus_Released()
             ' Pending changes are saved and lines recomputed before the check. A report without
             ' lines stays In Progress without any message.
@@ -515,7 +515,7 @@ Namespace Services
 
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetStatus_Approved()
             ' Approval stamps the visa user and time. The edit status stays as set at release.
             ' CreateCreditorInvoiceToDBScript requires this status.
@@ -526,7 +526,7 @@ Namespace Services
             Me.Save()
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetStatus_InProgress()
             ' Transfers are undone first. If the user declines, the exception leaves status and
             ' stamps unchanged.
@@ -565,7 +565,7 @@ Namespace Services
             ' The confirmation is asked only on the UI thread; without a UI the transfers are
             ' removed without asking.
             If Me.Application.OnWinFormsUIThread Then
-                If Me.MsgBox("TransferredDocumentEditWarning", MyBase.GetCurrentCaption, MessageBoxStyle.QuestionWithoutCancel, MessageBoxButtonStyle.YesNo, Nothing, "") <> MessageBoxButton.Yes Then
+                If Me.MsgBox("TransferredDocumentEditWarning", MyBase.GetCurrentCaption, MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, Nothing, "") <> MessageBoxButton.Yes Then
                     Throw New BW2CancelledByUserException("User cancelled", Nothing)
                 End If
             End If
@@ -601,7 +601,7 @@ Namespace Services
             End Using
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub TransferToCreditorInvoice()
             Dim expenseReportId As Long = Me.ID
             Dim expenseReportBOid As Long = MyBase.BusinessObject.ID
@@ -612,7 +612,7 @@ Namespace Services
                 Dim creditorInvoiceGUId As String = Nothing
                 Dim expenseReportItem As ExpenseReport = Nothing
                 Try
-                    expenseReportItem = Portal.CurrentInstance.Application.StartItem.OpenItem(expenseReportId, expenseReportBOid, BusinessItem.OpenStyle.ExclusiveLock)
+                    expenseReportItem = Portal.CurrentInstance.Application.StartItem.OpenItem(expenseReportId, expenseReportBOid, BusinessItem.OpenStyle.OpenForWrite)
                     Using dbs As DBScript = Portal.CurrentInstance.CreateDBScript()
                         dbs.AddBeginTransaction()
                         dbs.AddCommitAllTransactionsOnExecute()
@@ -626,15 +626,15 @@ Namespace Services
                 ' BW2SecurityException are logged and shown; other exceptions, including the
                 ' checks' InvalidOperationException, propagate.
                 If Not String.IsNullOrEmpty(creditorInvoiceGUId) Then
-                    Portal.CurrentInstance.OpenItem(creditorInvoiceGUId, BusinessItem.OpenStyle.NormalLock).Show()
+                    Portal.CurrentInstance.OpenItem(creditorInvoiceGUId, BusinessItem.OpenStyle.OpenForWrite).Show()
                 End If
 
             Catch lex As LocalizableException
                 Portal.CurrentInstance.Trace.Log(lex, Nothing)
-                Portal.CurrentInstance.Application.StartItem.MsgBox(lex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+                Portal.CurrentInstance.Application.StartItem.MsgBox(lex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Catch ex As BW2SecurityException
                 Portal.CurrentInstance.Trace.Log(ex, Nothing)
-                Portal.CurrentInstance.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+                Portal.CurrentInstance.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
             End Try
         End Sub
 
@@ -903,7 +903,7 @@ Namespace Services
                                ", PurchaseDocument_AmountTaxBC = [{ResultSet.expensetotals.TotalAmountTaxBC}]" &
                                " WHERE PurchaseDocument_ID = " & DocumentIDSubquery)
             ' The server event recalculates the document after these updates.
-            dbs.Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.RecalculateDocument, DocumentIDSubquery, "", Long.MaxValue, Long.MaxValue, "", "")
+            dbs.Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.UpdateEvent, DocumentIDSubquery, "", Long.MaxValue, Long.MaxValue, "", "")
         End Sub
 
 #End Region

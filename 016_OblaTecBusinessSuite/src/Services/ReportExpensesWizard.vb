@@ -16,20 +16,20 @@ Public Class ReportExpensesWizard
         Menus.Add("SaveExpense","SaveExpense","additem", "")
         Menus.Add("Close","Close", "", "")
 
-        Properties.Add("Runtime_Company_ID",BusinessProperty.BusinessPropertyDataTypeEnum.dtLong,True, Nothing, 0).ReadOnly =  True
-        With Properties.Add("Runtime_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.dtLong, True, Nothing, 0)
+        Properties.Add("Runtime_Company_ID",BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,True, Nothing, 0).ReadOnly =  True
+        With Properties.Add("Runtime_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Nothing, 0)
             .BrowseGUID = Constants.Projects.Groups.Projects.Guid
             .UserValidationRuleSQL = "Project_Company_ID=[{Runtime_Company_ID}]"
         End With
 
-        Properties.Add("Runtime_Personnel_ID",BusinessProperty.BusinessPropertyDataTypeEnum.dtLong,True, Nothing, 0).ReadOnly =  True
+        Properties.Add("Runtime_Personnel_ID",BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,True, Nothing, 0).ReadOnly =  True
 
-        With Properties.Add("Runtime_Currency_ID",BusinessProperty.BusinessPropertyDataTypeEnum.dtLong,True, Nothing, 0)
+        With Properties.Add("Runtime_Currency_ID",BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,True, Nothing, 0)
             .BrowseGUID = Constants.Finance.Objects.Currency.Guid
             .ReadOnly = False
         End With
 
-        With Properties.Add("Runtime_MeansOfPayment_ID",BusinessProperty.BusinessPropertyDataTypeEnum.dtLong,True, Nothing, 0)
+        With Properties.Add("Runtime_MeansOfPayment_ID",BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,True, Nothing, 0)
             .BrowseGUID = Constants.CustomerServices.Objects.MeansOfPayment.Guid
             ' Only means of payment belonging to the current person are valid.
             .UserValidationRuleSQL = "MeansOfPayment_Personnel_ID=[{Runtime_Personnel_ID}]"
@@ -37,7 +37,7 @@ Public Class ReportExpensesWizard
         End With
 
 
-        Properties.Add("Runtime_Reimbursable",BusinessProperty.BusinessPropertyDataTypeEnum.dtBoolean,True, Nothing, 0).ReadOnly = True
+        Properties.Add("Runtime_Reimbursable",BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean,True, Nothing, 0).ReadOnly = True
     End Sub
 
     Protected Overridable Sub AddMenuItemsToToolBar()
@@ -161,7 +161,7 @@ Public Class ReportExpensesWizard
             script.AddCommitAllTransactionsOnExecute
             For i As Integer = 0 To expenseIds.Length - 1
                 Dim expenseId As Long = expenseIds(i)
-                Dim expense As BusinessItem = OpenItem(expenseId,BusinessItem.OpenStyle.osStandardForm, Nothing)
+                Dim expense As BusinessItem = OpenItem(expenseId,BusinessItem.OpenStyle.Normal, Nothing)
                 Dim parentId as Object = Me.Parent.ID.ToString()
                 ' A parent with ID 0 has no database ID yet, so its UniqueId is passed wrapped in
                 ' ResolveID.

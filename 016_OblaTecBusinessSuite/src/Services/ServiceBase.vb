@@ -164,7 +164,7 @@ Namespace Services
       Properties("Service_Project_ID").UserValidationRuleSQL = ""
 
       ' save the base currency for later compare in update method
-      Properties.Add("Runtime_Base_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.ID).ManagedValue = CurrencyCalculatorFactory.Instance.BaseCurrency.Id
+      Properties.Add("Runtime_Base_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID).ManagedValue = CurrencyCalculatorFactory.Instance.BaseCurrency.Id
       m_ProjectInfo = ProjectInformation.Load(Me)
 
       CheckAccount(ID = 0)
@@ -747,7 +747,7 @@ Namespace Services
     End Sub
 
     ''' <summary> Duplicate service </summary>
-    <CallableAction(CallableActionMode.NamedTransaction)>
+    <CallableAction(CallableActionMode.None)>
     Public Overridable Sub Duplicate()
       DuplicateService()
     End Sub
@@ -770,7 +770,7 @@ Namespace Services
     ''' Pricing needs a numeric project id, so a ResolveID project value leaves prices untouched, as
     ''' does a read-only item. The result is kept in m_PriceInfo and handed to SetServicePrice.
     ''' </summary>
-    <CallableAction(CallableActionMode.NamedTransaction)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub RefreshPrizeAndCost()
       If [ReadOnly] OrElse SuppressSubRequests Then
         Return
@@ -798,7 +798,7 @@ Namespace Services
       SetServicePrice(m_PriceInfo)
     End Sub
 
-    <CallableAction(CallableActionMode.NamedTransaction)>
+    <CallableAction(CallableActionMode.None)>
     Public Overridable Sub SetStateToClosedManually()
       ' Here admins are not exempt: a loaded project and status rights are required.
       If m_ProjectInfo Is Nothing OrElse Not m_ProjectInfo.CanChangeStatus Then
@@ -808,7 +808,7 @@ Namespace Services
       Properties("Service_Status_Dimension_ID").ManagedValue = Portal.GetItemIDbyGUID("eaa73198-677f-4c85-a657-d16afdcb9155")
     End Sub
 
-    <CallableAction(CallableActionMode.NamedTransaction)>
+    <CallableAction(CallableActionMode.None)>
     Public Overridable Sub ResetState()
       ' With no project loaded, anyone may reset the status.
       If m_ProjectInfo IsNot Nothing AndAlso Not m_ProjectInfo.CanChangeStatus Then
@@ -826,7 +826,7 @@ Namespace Services
       ' in the same DBScript, even for project 0.
       If TypeOf Properties("Service_Project_ID").Value Is ResolveID Then Return
       Dim projectId As Int64 = CType(Properties("Service_Project_ID").Value, Int64)
-      Portal.PostServerEvent(dbs, ServerEventEnum.ProjectRefresh, projectId, Int64.MinValue, Int64.MaxValue, Int64.MaxValue, CStr(projectId) & ":Project")
+      Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, projectId, Int64.MinValue, Int64.MaxValue, Int64.MaxValue, CStr(projectId) & ":Project")
     End Sub
 
     Public Shared Sub OnDeleteItem(ItemID As Long, BOI As BusinessObjectInfo, DeleteInfo As DeleteInfo)

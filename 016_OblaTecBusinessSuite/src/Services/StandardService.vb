@@ -59,7 +59,7 @@ Public Class StandardService
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
 
-        Properties.Add("Runtime_Service_CanSignOff", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Bool, True, 0, 0)
+        Properties.Add("Runtime_Service_CanSignOff", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, 0, 0)
 
         ' Defaults for new items: both dates empty gives now. Only an end given makes the start
         ' equal to it. An empty end takes the start, which means a quantity of 0.

@@ -9,22 +9,22 @@ Public Class ArrivalsWizard
         MyBase.OnCreate()
 
         ' RequiresValue makes account, date and number mandatory; remarks stay optional.
-        With Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Id, True)
+        With Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
             .RequiresValue = True
             .MustNotSave = False
         End With
 
-        With Properties.Add("Runtime_Date", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, True)
+        With Properties.Add("Runtime_Date", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True)
             .RequiresValue = True
             .MustNotSave = False
         End With
 
-        With Properties.Add("Runtime_Number", BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
+        With Properties.Add("Runtime_Number", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
             .RequiresValue = True
             .MustNotSave = False
         End With
 
-        With Properties.Add("Runtime_Remarks", BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
+        With Properties.Add("Runtime_Remarks", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
         End With
 
         ' Defaults to today, the latest date CheckData accepts.
@@ -40,7 +40,7 @@ Public Class ArrivalsWizard
                     Try
                         CheckData()
                         Me.Hide()
-                        DialogResult = BusinessItem.BW2DialogResult.btnOK
+                        DialogResult = BusinessItem.BW2DialogResult.OK
                     Catch ex As BW2DataException
                         e.Handled = True
                         OnDataException(ex)

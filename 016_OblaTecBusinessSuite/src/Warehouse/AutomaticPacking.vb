@@ -261,7 +261,7 @@ Namespace Warehouse
                             biOriginalWarehouseItem = usedWarehouses(warehouseItem.WarehouseItemId.Id)
                         Else
                             ' Open the warehouse item
-                            biOriginalWarehouseItem = dbs.Portal.OpenTypedItem(Of WarehouseItem)(warehouseItem.WarehouseItemId.Id, Objects.WarehouseItem.Id, BusinessItem.OpenStyle.Edit)
+                            biOriginalWarehouseItem = dbs.Portal.OpenTypedItem(Of WarehouseItem)(warehouseItem.WarehouseItemId.Id, Objects.WarehouseItem.Id, BusinessItem.OpenStyle.OpenForWrite)
                             usedWarehouses(warehouseItem.WarehouseItemId.Id) = biOriginalWarehouseItem
                         End If
 
@@ -431,7 +431,7 @@ Namespace Warehouse
                 Dim warehouseItemId As Long = CType(deliveredItems.GetValue(rw, "WarehousePlaceItem_ID"), Long)
                 ' Each linked item is opened, changed and saved on its own, not shared as in
                 ' packing.
-                Dim warehouseItem = CType(dbs.Portal.OpenItem(warehouseItemId, Objects.WarehouseItem.Id, BusinessItem.OpenStyle.Edit), WarehouseItem)
+                Dim warehouseItem = CType(dbs.Portal.OpenItem(warehouseItemId, Objects.WarehouseItem.Id, BusinessItem.OpenStyle.OpenForWrite), WarehouseItem)
 
                 Try
                     warehouseItem.Properties("WarehousePlaceItem_Status_Dimension_ID").ManagedValue = Dimensions.WarehouseItemStatusAvailable.Id

@@ -32,22 +32,22 @@ Namespace Warehouse
 
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
-            With Properties.Add(ProductVariantPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.BTuid, True, ContentType.ptBusiness, 0)
+            With Properties.Add(ProductVariantPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, ContentType.ctNormal, 0)
                 .BrowseGUID = Products.Groups.ProductVariants.Guid
                 .RequiresValue = True
             End With
-            With Properties.Add("Runtime_TargetDate", BusinessProperty.BusinessPropertyDataTypeEnum.BTDate, True, ContentType.ptBusiness, 0)
+            With Properties.Add("Runtime_TargetDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, ContentType.ctNormal, 0)
 
                 .Value = Date.Today
                 .RequiresValue = True
             End With
 
             ' Start of the calculation range; only the target date can be changed by validation.
-            Properties.Add("Runtime_CurrentDate", BusinessProperty.BusinessPropertyDataTypeEnum.BTDate, True, ContentType.ptBusiness, 0).Value = Date.Now.Date
+            Properties.Add("Runtime_CurrentDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, ContentType.ctNormal, 0).Value = Date.Now.Date
 
-            Properties.Add("Runtime_TargertQuantity", BusinessProperty.BusinessPropertyDataTypeEnum.BTFloat, True, ContentType.ptBusiness, 0)
-            Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.BTuid, True, ContentType.ptBusiness, 0)
-            Properties.Add("Runtime_Exclude_SalesDocumentItem_ID", BusinessProperty.BusinessPropertyDataTypeEnum.BTuid, True, ContentType.ptBusiness, 0)
+            Properties.Add("Runtime_TargertQuantity", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, ContentType.ctNormal, 0)
+            Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, ContentType.ctNormal, 0)
+            Properties.Add("Runtime_Exclude_SalesDocumentItem_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, ContentType.ctNormal, 0)
         End Sub
 
         Protected Overrides Sub OnLayout()

@@ -46,13 +46,13 @@ Namespace Warehouse
          Menus.Add("GetFromWarehouse", "GetFromWarehouse", "warehouseplaceitem_get")
          ' These actions need selected rows in the items grid. The whole-order actions below have
          ' no controller because they act on the document grid selection.
-         AddMenuItemController("GetFromWarehouse", TGDocumentItemsControlName, "Custom", BusinessItem.MenuItemControllerType.TreeGridRowsMustBeSelected)
+         AddMenuItemController("GetFromWarehouse", TGDocumentItemsControlName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu)
          Menus.Add("UndoGetFromWarehouse", "UndoGetFromWarehouse", "LogWarehouseStockpickUndoItem")
-         AddMenuItemController("UndoGetFromWarehouse", TGDocumentItemsControlName, "Custom", BusinessItem.MenuItemControllerType.TreeGridRowsMustBeSelected)
+         AddMenuItemController("UndoGetFromWarehouse", TGDocumentItemsControlName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu)
          Menus.Add("UpdateDeliveredQuantity", "UpdateDeliveredQuantity", "warehouseplaceitem_get")
-         AddMenuItemController("UpdateDeliveredQuantity", TGDocumentItemsControlName, "Custom", BusinessItem.MenuItemControllerType.TreeGridRowsMustBeSelected)
+         AddMenuItemController("UpdateDeliveredQuantity", TGDocumentItemsControlName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu)
          Menus.Add("ResetDeliveredQuantity", "ResetDeliveredQuantity", "undo")
-         AddMenuItemController("ResetDeliveredQuantity", TGDocumentItemsControlName, "Custom", BusinessItem.MenuItemControllerType.TreeGridRowsMustBeSelected)
+         AddMenuItemController("ResetDeliveredQuantity", TGDocumentItemsControlName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu)
          ' Whole-order pick and undo take every product line of the orders selected in the
          ' document grid.
          Menus.Add("GetAllFromWarehouse", "GetAllFromWarehouse", "warehouseplaceitem_get")
@@ -74,9 +74,9 @@ Namespace Warehouse
                   tg.InnerTable.RowCount > 0 Then
                Dim t = DirectCast(e, Controls.TreeGrid.RefreshingData).Table
                'Check column availability
-               If Not t.Columns.Exists("Runtime_Quantity") Then t.Columns.Add("Runtime_Quantity", DataTypeEnum.Numeric)
-               If Not t.Columns.Exists("Runtime_Delivered") Then t.Columns.Add("Runtime_Delivered", DataTypeEnum.Boolean)
-               If Not t.Columns.Exists("Runtime_Shortage") Then t.Columns.Add("Runtime_Shortage", DataTypeEnum.Boolean)
+               If Not t.Columns.Exists("Runtime_Quantity") Then t.Columns.Add("Runtime_Quantity", DataTypeEnum.tDecimal)
+               If Not t.Columns.Exists("Runtime_Delivered") Then t.Columns.Add("Runtime_Delivered", DataTypeEnum.tBoolean)
+               If Not t.Columns.Exists("Runtime_Shortage") Then t.Columns.Add("Runtime_Shortage", DataTypeEnum.tBoolean)
 
                For i As Integer = 0 To t.RowCount - 1
                   Dim bookedQuantity = GetOrderLineBookedQuantity(t, i)

@@ -32,7 +32,7 @@ Public Class OverviewPurchaseOrdersReceive
         For Each c In EditableColumnNames
             ' The property name equals the grid column name. SetEditProperty looks properties up
             ' by column name, and ValidateNewValue compares against EditProperty.Name.
-            Properties.Add(c, BusinessProperty.BusinessPropertyDataTypeEnum.Numeric, True, BW2Browser.Infos.PropertyInfo.ContentType.Standard, 0)
+            Properties.Add(c, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
         Next
     End Sub
 
@@ -67,10 +67,10 @@ Public Class OverviewPurchaseOrdersReceive
                 If tg.InnerTable.RowCount > 0 Then
                     Dim tbPurchaseOrderLines = DirectCast(e, BW2Browser.Controls.TreeGrid.RefreshingData).Table
                     If Not tbPurchaseOrderLines.Columns.Exists(GridColumnNameQuantity) Then
-                        tbPurchaseOrderLines.Columns.Add(GridColumnNameQuantity, DataTypeEnum.Numeric)
+                        tbPurchaseOrderLines.Columns.Add(GridColumnNameQuantity, DataTypeEnum.tDecimal)
                     End If
                     If Not tbPurchaseOrderLines.Columns.Exists(GridColumnNameCancelledQuantity) Then
-                        tbPurchaseOrderLines.Columns.Add(GridColumnNameCancelledQuantity, DataTypeEnum.Numeric)
+                        tbPurchaseOrderLines.Columns.Add(GridColumnNameCancelledQuantity, DataTypeEnum.tDecimal)
                     End If
 
                     ' Each line starts out with its whole open quantity as received.
@@ -222,7 +222,7 @@ Public Class OverviewPurchaseOrdersReceive
             ' Runs after the delivery status update in the same script, so it sees the new status.
             ' Only Complete closes the order. NeedsNoDelivery leaves it open.
             dbs.AddSQL($"UPDATE terpPurchaseDocuments SET PurchaseDocument_Edit_Status_Dimension_ID={DocumentEditStatus.ID.Closed}, PurchaseDocument_Status_Dimension_ID={Purchase.Documents.DocumentBase.DocumentStatus.ID.Closed} WHERE PurchaseDocument_ID={Id} AND PurchaseDocument_Delivery_Status_Dimension_ID={DeliveryStatus.ID.Complete}")
-            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.PurchaseDocumentStatusChanged, Id, Boid, dbs.Portal.User.ID, Long.MaxValue, "", "")
+            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, Id, Boid, dbs.Portal.User.ID, Long.MaxValue, "", "")
         End Sub
 
         Private ReadOnly m_Warehouse_ID As Long
@@ -423,7 +423,7 @@ AND PurchaseDocument_Edit_Status_Dimension_ID = {Nortavex.Business.Constants.Pur
             pdi.Append($" AND PurchaseDocumentItem_Cancelled_Quantity = {CDBStr(CType(tbPurchaseOrderLines.GetValue(index, "PurchaseDocumentItem_Cancelled_Quantity"), Decimal))}")
             dbs.AddSelect("PDI", pdi.ToString)
             dbs.AddMark("ItemHasBeenModified")
-            dbs.AddCheck(CheckType.Equals, "[{ResultSet.PDI}]")
+            dbs.AddCheck(CheckType.NonEmpty, "[{ResultSet.PDI}]")
             dbs.AddMark("")
         End Sub
 
@@ -437,7 +437,7 @@ AND PurchaseDocument_Edit_Status_Dimension_ID = {Nortavex.Business.Constants.Pur
         End Sub
         Public Overrides Sub UnlockAndPostEvent(dbs As BW2Browser.Database.DBScript)
             dbs.AddUnlockItem(Id, Boid)
-            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.PurchaseDocumentStatusChanged, Id, Boid, dbs.Portal.User.ID, Long.MaxValue, "", "")
+            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, Id, Boid, dbs.Portal.User.ID, Long.MaxValue, "", "")
         End Sub
     End Class
 
@@ -478,7 +478,7 @@ AND PurchaseDocument_Edit_Status_Dimension_ID = {Nortavex.Business.Constants.Pur
                     dialog.Properties("Runtime_Account_ID").Value = order.AccountId
                     ' When the delivery note dialog is cancelled, nothing is booked, including
                     ' cancelled quantities.
-                    If dialog.ShowDialog = BusinessItem.BW2DialogResult.OkButtonClick Then
+                    If dialog.ShowDialog = BusinessItem.BW2DialogResult.OK Then
                         ReceiveOnWarehouse.BookOrderOnStock(dbs, order, dialog.Properties("Runtime_Number").Value, CDate(dialog.Properties("Runtime_Date").Value), CStr(dialog.Properties("Runtime_Remarks").Value))
                     End If
                 Else

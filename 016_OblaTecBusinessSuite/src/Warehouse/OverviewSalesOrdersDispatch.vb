@@ -32,10 +32,10 @@ Public Class OverviewSalesOrdersDispatch
         Me.Menus.Add("SetStatusEditing", "SetEditStatus_Editing", "item_edit")
         ' The controller ties the entry to the document grid; UpdateMenuItems further narrows when
         ' it is enabled.
-        MyBase.AddMenuItemController("SetStatusEditing", Me.TGDocumentsControlName, "Custom", BusinessItem.MenuItemControllerType.OneControlSelectedFromOneOrMore)
+        MyBase.AddMenuItemController("SetStatusEditing", Me.TGDocumentsControlName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu)
 
         Me.Menus.Add("SetStatusShipping", "SetEditStatus_Shipping", "LogWarehouseShipping")
-        MyBase.AddMenuItemController("SetStatusShipping", Me.TGDocumentsControlName, "Custom", BusinessItem.MenuItemControllerType.OneControlSelectedFromOneOrMore)
+        MyBase.AddMenuItemController("SetStatusShipping", Me.TGDocumentsControlName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu)
     End Sub
 
     Protected Overrides Sub OnLayout()
@@ -130,7 +130,7 @@ Public Class OverviewSalesOrdersDispatch
 
             ' All selected documents are opened in the background, changed, then saved and closed
             ' together.
-            Dim purchOrders As BusinessItem() = Portal.OpenItems(idlocals, idmasters, BusinessItem.OpenStyle.OpenInbackground_ByBO, Nothing, Nothing)
+            Dim purchOrders As BusinessItem() = Portal.OpenItems(idlocals, idmasters, BusinessItem.OpenStyle.Normal, Nothing, Nothing)
             For n = 0 To purchOrders.GetUpperBound(0)
                 ' An item that is not a DeliveryNote makes the cast throw; SaveAndCloseItems is
                 ' then skipped and Finally still ends the hourglass.
@@ -155,7 +155,7 @@ Public Class OverviewSalesOrdersDispatch
 
             Dim idlocals As Int64() = tgSearch.GetSelectedIDs(idmasters)
 
-            Dim purchOrders As BusinessItem() = Portal.OpenItems(idlocals, idmasters, BusinessItem.OpenStyle.OpenInbackground_ByBO, Nothing, Nothing)
+            Dim purchOrders As BusinessItem() = Portal.OpenItems(idlocals, idmasters, BusinessItem.OpenStyle.Normal, Nothing, Nothing)
             For n = 0 To purchOrders.GetUpperBound(0)
                 ' The registry value CloseDeliveryNoteOnShipping is passed through to each
                 ' delivery note.

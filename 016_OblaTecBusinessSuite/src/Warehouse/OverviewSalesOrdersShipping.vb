@@ -120,7 +120,7 @@ Namespace Warehouse
                     ' takes both arrays in matching order.
                     itemIDs = m_DeliveryNoteGrid.GetSelectedIDs(BaseItemIDs)
 
-                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.ForEdit, Nothing, Nothing)
+                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.OpenForWrite, Nothing, Nothing)
                     Dim i As Integer
                     For i = 0 To bis.GetUpperBound(0)
                         bis(i).Properties("SalesDocument_Edit_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DocumentEditStatus.ID.Delivering
@@ -145,7 +145,7 @@ Namespace Warehouse
 
                     itemIDs = Me.m_DeliveryNoteGrid.GetSelectedIDs(BaseItemIDs)
 
-                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.ForEdit, Nothing, Nothing)
+                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.OpenForWrite, Nothing, Nothing)
                     Dim i As Integer
                     For i = 0 To bis.GetUpperBound(0)
                         bis(i).Properties("SalesDocument_Edit_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DocumentEditStatus.ID.Closed

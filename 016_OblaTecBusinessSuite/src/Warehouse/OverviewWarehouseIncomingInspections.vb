@@ -33,8 +33,8 @@ Namespace Warehouse
 
             ' The controller flags are added together, so each must be a distinct bit value for
             ' the sum to equal their combination.
-            AddMenuItemController("SetWarehousePlace", "TreeGridSearchResult", "Custom", BusinessItem.MenuItemControllerType.IsEnabled + BusinessItem.MenuItemControllerType.OwnerIsOpen + BusinessItem.MenuItemControllerType.OneOrMoreSelected)
-            AddMenuItemController("SetChargeNumber", "TreeGridSearchResult", "Custom", BusinessItem.MenuItemControllerType.IsEnabled + BusinessItem.MenuItemControllerType.OwnerIsOpen + BusinessItem.MenuItemControllerType.OneOrMoreSelected)
+            AddMenuItemController("SetWarehousePlace", "TreeGridSearchResult", "Custom", BusinessItem.MenuItemControllerType.HideIfDisabled + BusinessItem.MenuItemControllerType.None + BusinessItem.MenuItemControllerType.ContextMenu)
+            AddMenuItemController("SetChargeNumber", "TreeGridSearchResult", "Custom", BusinessItem.MenuItemControllerType.HideIfDisabled + BusinessItem.MenuItemControllerType.None + BusinessItem.MenuItemControllerType.ContextMenu)
         End Sub
 
         Protected Overrides Sub OnLayout()
@@ -178,7 +178,7 @@ Namespace Warehouse
 
                     itemIDs = tg.GetSelectedIDs(BaseItemIDs)
 
-                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.ForEdit, Nothing, Nothing)
+                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.OpenForWrite, Nothing, Nothing)
                     ' The warehouse is taken from the chosen place, so both fields on each line
                     ' name the same warehouse.
                     Dim warehouseId As Long = GetSQLValue("SELECT WarehousePlace_Warehouse_ID FROM terpWarehousesPlaces WHERE WarehousePlace_ID=" & value)
@@ -210,7 +210,7 @@ Namespace Warehouse
 
                     itemIDs = tg.GetSelectedIDs(BaseItemIDs)
 
-                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.ForEdit, Nothing, Nothing)
+                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.OpenForWrite, Nothing, Nothing)
                     Dim i As Integer
                     For i = 0 To bis.GetUpperBound(0)
                         bis(i).Properties("WarehousePlaceItem_BatchNumber").ManagedValue = value

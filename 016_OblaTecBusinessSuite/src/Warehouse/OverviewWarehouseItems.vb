@@ -135,7 +135,7 @@ Namespace Warehouse
                 Dim itemGoodsIssueLine As OblaTec.BW2Browser.BusinessObjects.BusinessItem
                 Dim itemSalesLine As BusinessItem
                 Try
-                    itemGoodsIssueLine = OpenItem(lineID, BusinessItem.OpenStyle.InTransaction)
+                    itemGoodsIssueLine = OpenItem(lineID, BusinessItem.OpenStyle.Normal)
                     itemSalesLine = CType(bGood, DocumentBase).CreateDocumentItem()
 
                     itemSalesLine.Properties("SalesDocumentItem_ProductVariant_ID").ManagedValue = CLng(itemGoodsIssueLine.Properties("WarehousePlaceItem_ProductVariant_ID").Value)

@@ -50,7 +50,7 @@ Namespace Warehouse
     Protected Overrides Sub OnCreate()
       MyBase.OnCreate()
       ' SetCurrency writes this property, so it only works after OnCreate has registered it.
-      Me.Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bptLong, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
+      Me.Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
       Menus.Add("SaveDocumentItems", "Apply2", "disk", "")
       Menus.Add("Close", "Cancel", "", "")
     End Sub
@@ -80,12 +80,12 @@ Namespace Warehouse
                                        MessageBoxStyle.Question,
                                        MessageBoxButtonStyle.YesNo,
                                        Nothing,
-                                       "") = MessageBoxButton.btYes Then
+                                       "") = MessageBoxButton.Yes Then
           Me.DialogResult = BW2DialogResult.OK
           Exit Sub
         End If
       ElseIf Key = "Close" Then
-        Me.DialogResult = BW2DialogResult.Close
+        Me.DialogResult = BW2DialogResult.Cancel
       End If
     End Sub
 

@@ -22,7 +22,7 @@ Namespace Warehouse
 
 #Region " Actions "
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub Split()
             ' Upper bound of the input is the current quantity, but CreateSplitItem also rejects a
             ' split equal to it, so at least 0.01 less must be entered.
@@ -281,36 +281,36 @@ Namespace Warehouse
             MyBase.OnCreate()
 
             ' Variant flags and document references are runtime values only and are never saved.
-            Properties.Add("ProductVariant_RequireSerialNumbers", BusinessProperty.BusinessPropertyDataTypeEnum.BW2Boolean, True).MustNotSave = True
-            Properties.Add("ProductVariant_RequireChargeNumbers", BusinessProperty.BusinessPropertyDataTypeEnum.BW2Boolean, True).MustNotSave = True
-            Properties.Add("ProductVariant_WarehousePlaceManaged", BusinessProperty.BusinessPropertyDataTypeEnum.BW2Boolean, True).MustNotSave = True
+            Properties.Add("ProductVariant_RequireSerialNumbers", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True).MustNotSave = True
+            Properties.Add("ProductVariant_RequireChargeNumbers", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True).MustNotSave = True
+            Properties.Add("ProductVariant_WarehousePlaceManaged", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True).MustNotSave = True
 
-            With Properties.Add("Runtime_Order_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+            With Properties.Add("Runtime_Order_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                 .MustNotSave = True
                 .BrowseGUID = Nortavex.Business.Constants.Purchase.Objects.Order.Guid
             End With
 
-            With Properties.Add("Runtime_Arrival_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+            With Properties.Add("Runtime_Arrival_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                 .MustNotSave = True
                 .BrowseGUID = Nortavex.Business.Constants.Purchase.Objects.Receiving.Guid
             End With
 
-            With Properties.Add("Runtime_DeliveryNote_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+            With Properties.Add("Runtime_DeliveryNote_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                 .MustNotSave = True
                 .BrowseGUID = Nortavex.Business.Constants.Sales.Objects.DeliveryNote.Guid
             End With
 
-            With Properties.Add("Runtime_Case_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+            With Properties.Add("Runtime_Case_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                 .MustNotSave = True
                 .BrowseGUID = Nortavex.Business.Constants.Sales.Objects.SupportRequestDeliveryNote.Guid
             End With
 
-            With Properties.Add("Runtime_Invoice_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+            With Properties.Add("Runtime_Invoice_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                 .MustNotSave = True
                 .BrowseGUID = Nortavex.Business.Constants.Sales.Objects.Invoice.Guid
             End With
 
-            With Properties.Add("Runtime_GoodsIssue_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+            With Properties.Add("Runtime_GoodsIssue_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                 .MustNotSave = True
                 .BrowseGUID = Nortavex.Business.Constants.Sales.Objects.Packaging.Guid
             End With

@@ -23,7 +23,7 @@ Namespace Warehouse
       End If
     End Sub
 
-    <CallableAction(CallableActionMode.Default)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub DeactivateWarehouse()
       ' Deactivation throws while the warehouse is still in use. Activation has no check.
       If Me.CanDeactivateWarehouse() Then
@@ -34,7 +34,7 @@ Namespace Warehouse
       End If
     End Sub
 
-    <CallableAction(CallableActionMode.Default)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub ActivateWarehouse()
       Me.Properties("Warehouse_Active").Value = True
       Me.Save()

@@ -44,7 +44,7 @@ Namespace Websites
             HierarchicalTableTool.RemoveExpandedHierarchy(DeleteInfo.AdditionalDBScript, ItemID)
         End Sub
 
-        <CallableAction(CallableActionMode.BusinessObject)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub CreateExpandedHierarchy()
             Using DBS As DBScript = Portal.CreateDBScript
                 ' All statements share one transaction, which is committed when Execute runs.
@@ -67,7 +67,7 @@ Namespace Websites
     Public Class WebsiteStructureContentBase
         Inherits BusinessSuiteBase
 
-        <CallableAction(CallableActionMode.BusinessObject)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub ReplaceTextWithTextBlock()
             Dim button As BW2Browser.Forms.MessageBoxButton
             Dim TextBlockID As Long = Browse("79f6fe05-f7b2-4a56-9574-7c80fa1be761", 0, "", "", button)
@@ -76,7 +76,7 @@ Namespace Websites
             If button = BW2Browser.Forms.MessageBoxButton.OK Then GetValuesFromTextBlock(TextBlockID)
         End Sub
 
-        <CallableAction(CallableActionMode.BusinessObject)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub ReplaceTextAndLinkWithTextBlock()
 
             Dim button As BW2Browser.Forms.MessageBoxButton
@@ -91,12 +91,12 @@ Namespace Websites
 
         End Sub
 
-        <CallableAction(CallableActionMode.BusinessObject)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub ReplaceTextWithLinkedTextBlock()
             GetValuesFromTextBlock(CLng(Properties("WebsiteStructureContent_Source_TextBlock_ID").Value))
         End Sub
 
-        <CallableAction(CallableActionMode.BusinessObject)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub RemoveLinkWithTextBlock()
             ' 0 means no linked block, so later copies from the link do nothing.
             Properties("WebsiteStructureContent_Source_TextBlock_ID").Value = 0
@@ -105,7 +105,7 @@ Namespace Websites
         Protected Sub GetValuesFromTextBlock(ByVal TextBlockID As Long)
             ' 0 stands for no text block, so nothing is opened.
             If TextBlockID = 0 Then Exit Sub
-            Dim BO As BusinessItem = OpenItem(TextBlockID, BusinessItem.OpenStyle.UserProperties, Nothing)
+            Dim BO As BusinessItem = OpenItem(TextBlockID, BusinessItem.OpenStyle.Normal, Nothing)
 
             ' Languages 01 to 10 are tried. The description is copied only when this object has
             ' the matching caption.

@@ -12,7 +12,7 @@ Public Class ItemWorkCalendar
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
         ' A runtime-only, read-only link set to the base currency ID.
-        Dim runtimeCurrencyId As BW2Browser.BusinessObjects.BusinessProperty = Properties.Add("Runtime_Currency_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Link, Finance.Objects.Currency.Guid, "", 0)
+        Dim runtimeCurrencyId As BW2Browser.BusinessObjects.BusinessProperty = Properties.Add("Runtime_Currency_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, Finance.Objects.Currency.Guid, "", 0)
         runtimeCurrencyId.Value = Nortavex.ContainerFactory.GetItem(Of Nortavex.Business.ICurrencyCalculator)(Nothing).BaseCurrency.Id
         runtimeCurrencyId.ReadOnly = True
     End Sub
@@ -89,7 +89,7 @@ Public Class ItemWorkCalendar
             ' Declining to continue throws a user cancel, which stops the delete.
             If (DeleteInfo.Portal.Application.OnWinFormsUIThread) Then
                 Dim msg As String = BW2Browser.LocalizableMessageTranslator.Translate(ex.LocalizableMessage) & " " & DeleteInfo.Portal.Translation.GetFieldCurrentCaption("ContinueAnyway", Nothing) & "?"
-                If BW2Browser.Application.MsgBox(BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", BW2Browser.Forms.MessageBoxStyle.Overall Or BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.Yes_No, Nothing, "") <> BW2Browser.Forms.MessageBoxButton.yes Then Throw New BW2Browser.BusinessObjects.BW2CancelledByUserException("User cancelled", Nothing)
+                If BW2Browser.Application.MsgBox(BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", BW2Browser.Forms.MessageBoxStyle.Information Or BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.YesNo, Nothing, "") <> BW2Browser.Forms.MessageBoxButton.yes Then Throw New BW2Browser.BusinessObjects.BW2CancelledByUserException("User cancelled", Nothing)
             End If
         End Try
     End Sub

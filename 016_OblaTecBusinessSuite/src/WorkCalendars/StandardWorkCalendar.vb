@@ -6,7 +6,7 @@ Namespace WorkCalendars
 Public Class StandardWorkCalendar
     Inherits BusinessSuiteBase
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.ServerSideOnly)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Overridable Sub CopyCalendar()
         ' A zero ID (unsaved calendar) copies nothing.
         If ID Then

@@ -79,7 +79,7 @@ Public Class WorkCalendarAdditionalWorkTime
                 End If
             Catch ex As LocalizableException
                 Dim message = OblaTec.BW2Browser.LocalizableMessageTranslator.Translate(ex.LocalizableMessage) & " " & LocalizableMessageTranslator.Translate(New LocalizableMessage("ContinueAnyway")) & "?"
-                If OblaTec.BW2Browser.Application.MsgBox(OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem, message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.Confirm, Nothing, "") = MessageBoxButton.Yes Then
+                If OblaTec.BW2Browser.Application.MsgBox(OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem, message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.YesNo, Nothing, "") = MessageBoxButton.Yes Then
                     DeleteInfo.Portal.Trace.Log(ex, DeleteInfo)
                     DeleteInfo.Portal.Trace.Log(ex, DeleteInfo)
                 Else

@@ -48,14 +48,14 @@ Namespace WorkCalendars
 					employeeWorkTime.AssertHolidayDelete(workCalendarID, dateStart)
 				Catch ex As Nortavex.LocalizableException
 					Dim msg = LocalizableMessageTranslator.Translate(ex.LocalizableMessage) & " " & LocalizableMessageTranslator.Translate(New Nortavex.LocalizableMessage("ContinueAnyway")) & "?"
-					If OblaTec.BW2Browser.Application.MsgBox(OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", Forms.MessageBoxStyle.MsgBox2, Forms.MessageBoxButtonStyle.Button2, Nothing, "") <> Forms.MessageBoxButton.Button2 Then Throw New BW2CancelledByUserException("User cancelled", Nothing)
+					If OblaTec.BW2Browser.Application.MsgBox(OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", Forms.MessageBoxStyle.Question, Forms.MessageBoxButtonStyle.YesNo, Nothing, "") <> Forms.MessageBoxButton.No Then Throw New BW2CancelledByUserException("User cancelled", Nothing)
 					DeleteInfo.Portal.Trace.Log(ex, DeleteInfo)
 				End Try
 			End If
 			Tools.ReflectionInfo.InvokeBaseClass()
 		End Sub
 
-		<CallableAction(CallableActionMode.SelectedItem)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub CopyObject(aci As ActionCallerInfo)
 			Dim result As Forms.MessageBoxButton
 			If aci.RelatedItemIDRange.Length > 0 Then
@@ -76,7 +76,7 @@ Namespace WorkCalendars
 					If tblHolidays.RowCount > 0 Then
 						Dim params As IDictionary = New Dictionary(Of String, Object)(StringComparer.InvariantCultureIgnoreCase)
 						params("Date") = CDate(tblHolidays.GetValue(0, "WorkCalendarException_DateStart"))
-						If OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem.MsgBox("HolidayAlreadyExists", "Prime", Forms.MessageBoxStyle.MsgBox1, Forms.MessageBoxButtonStyle.Button2, params, "") <> Forms.MessageBoxButton.Button2 Then
+						If OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem.MsgBox("HolidayAlreadyExists", "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.YesNo, params, "") <> Forms.MessageBoxButton.No Then
 							Exit Sub
 						End If
 					End If
@@ -86,7 +86,7 @@ Namespace WorkCalendars
 						For Each itemID In aci.RelatedItemIDRange
 							Dim item As BusinessItem = Nothing
 							Try
-								item = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(itemID, BusinessItem.OpenStyle.Open, Nothing)
+								item = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(itemID, BusinessItem.OpenStyle.Normal, Nothing)
 								Dim newItem = item.CreateItemCopy()
 								newItem.Properties("WorkCalendarException_WorkCalendar_ID").Value = workcalendarID
 								newItem.SaveAndCloseToDBScript(sqlScript, False)

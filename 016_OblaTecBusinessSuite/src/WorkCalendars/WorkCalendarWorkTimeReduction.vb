@@ -84,7 +84,7 @@ Public Class WorkCalendarWorkTimeReduction
             If DeleteInfo.Portal.Application.Interactive Then
                 Dim msg As String = OblaTec.BW2Browser.LocalizableMessageTranslator.Translate(oEx.LocalizableMessage) & " " & LocalizableMessageTranslator.Translate(New LocalizableMessage("ContinueAnyway")) & "?"
 
-                If OblaTec.BW2Browser.Application.MsgBox(OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.Confirm, Nothing, "") <> MessageBoxButton.Yes Then
+                If OblaTec.BW2Browser.Application.MsgBox(OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.YesNo, Nothing, "") <> MessageBoxButton.Yes Then
                     Throw New BW2CancelledByUserException("User cancelled", Nothing)
                 Else
                     DeleteInfo.Portal.Trace.Log(oEx, DeleteInfo)

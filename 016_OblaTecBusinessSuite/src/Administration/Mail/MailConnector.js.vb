@@ -120,7 +120,7 @@ ExternalConnectorUser_Active = 0
 WHERE ExternalConnectorUser_ExternalConnector_ID=" & Me.ID)
 
 
-            Portal.PostServerEvent(dbs, ServerEventEnum.OnExternalConnectorRequestsForAuthentication, "[{ResultSet.ExternalConnectorsUsers.ExternalConnectorUser_ID}]", "[{ResultSet.ExternalConnectorsUsers.ExternalConnectorUser_BOID
+            Portal.PostServerEvent(dbs, ServerEventEnum.AsyncNotificationEvent, "[{ResultSet.ExternalConnectorsUsers.ExternalConnectorUser_ID}]", "[{ResultSet.ExternalConnectorsUsers.ExternalConnectorUser_BOID
                                           }]", Portal.User.ID, Long.MaxValue, "", "")
 
         End If

@@ -27,8 +27,8 @@ Public MustInherit Class MailConnectorAccount
         MyBase.OnCreate()
         ' Runtime holders for the connector's encrypted client secret and salt. The Authorize
         ' actions load them so DecryptPasswordProperty can read them.
-        Me.Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BusinessProperty.BusinessPropertyDataTypeEnum.Byte, True)
-        Me.Properties.Add("Runtime_ExternalConnector_PasswordSalt", BusinessProperty.BusinessPropertyDataTypeEnum.Int16, True)
+        Me.Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+        Me.Properties.Add("Runtime_ExternalConnector_PasswordSalt", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 
         ' New accounts start inactive and become active only by authorizing, or by hand in Basic
         ' mode.
@@ -77,7 +77,7 @@ WHERE ExternalConnectorUser_ID=" & ItemID)
 WHERE ExternalConnectorUser_EmailAccount_ID = " & Properties.GetByClass("ExternalConnectorUser_EmailAccount_ID").ValueAsInt64 &
 " AND ExternalConnectorUser_BOID IN (" & String.Join(",", Constants.Connectivity.Groups.MailConnectorUsers.MemberIds) & ") " +
 "AND ExternalConnectorUser_ID <>" + mailAccountID
-            dbs.AddCheck(CheckType.OnlyOneRow, strCheck)
+            dbs.AddCheck(CheckType.Empty, strCheck)
             dbs.AddMark("")
         End If
 

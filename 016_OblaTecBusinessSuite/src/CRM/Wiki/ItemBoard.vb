@@ -11,7 +11,7 @@ Namespace CRM.Wiki
 Public Class ItemBoard
     Inherits ItemWikiBase
 
-    <CallableAction(CallableActionMode.Read)> _
+    <CallableAction(CallableActionMode.OpenReadOnly)> _
     Public Overridable Sub Reply()
         ' The post is saved first so its ID exists for the reply's parent link.
         Save()

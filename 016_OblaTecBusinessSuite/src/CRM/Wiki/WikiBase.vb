@@ -56,7 +56,7 @@ Public Class ItemWikiBase
                     strValues = "UPDATE terpItemsWikis SET ItemWiki_RecycleBin=1,ItemWiki_RecycleBinDate=getdate(),ItemWiki_RecycleBin_User_ID=" & BOI.Portal.User.ID & " WHERE ItemWiki_ID=" & ItemID
                     DeleteInfo.AdditionalDBScript.AddSQL(strValues)
                     DeleteInfo.AdditionalDBScript.AddWriteMutation(ItemID, BOI.ID)
-                    BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, BW2Global.ServerEventEnum.DeleteItem, ItemID, BOI.ID, BOI.Portal.User.ID, Int64.MaxValue, "", "")
+                    BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, BW2Global.ServerEventEnum.DeleteEvent, ItemID, BOI.ID, BOI.Portal.User.ID, Int64.MaxValue, "", "")
                 End If
             End If
         End If
@@ -107,7 +107,7 @@ Public Class ItemWikiBase
         End If
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.RecycleBin)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub RestoreFromRecycleBin()
         Me.Silent = True
         ' Clearing the flag, date and user reverses the UPDATE written by OnDeleteItem.
@@ -139,17 +139,17 @@ Public Class ItemWikiBase
     ''' Points are set, not added: rating higher twice still stores 1, and RateLower overwrites it
     ''' with -1.
     ''' </summary>
-    <CallableAction(CallableActionMode.Always)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub RateHigher()
         RateItem(1)
     End Sub
 
-    <CallableAction(CallableActionMode.Always)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub RateLower()
         RateItem(-1)
     End Sub
 
-    <CallableAction(CallableActionMode.Always)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub DeleteMyRating()
         ' 0 means this user has not rated the entry, so there is nothing to delete.
         Dim RatingID As Int64 = GetMyRatingID()
@@ -176,7 +176,7 @@ Public Class ItemWikiBase
                 cItem.Properties("ItemRating_Item_ID").ManagedValue = Me.ID
                 cItem.Properties("ItemRating_User_ID").ManagedValue = Me.Portal.User.ID
             Else
-                cItem = Me.OpenItem(RatingID, BusinessItem.OpenStyle.UseExisting, Nothing)
+                cItem = Me.OpenItem(RatingID, BusinessItem.OpenStyle.Normal, Nothing)
             End If
             cItem.Properties("ItemRating_Points").ManagedValue = RatingRatio
             cItem.SaveAndClose()

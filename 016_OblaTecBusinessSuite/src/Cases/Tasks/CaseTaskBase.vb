@@ -38,14 +38,14 @@ Namespace Cases.Tasks
     Private Sub AddParentProperties()
       ' A failure is logged but not rethrown, so any parent field not yet added stays missing.
       Try
-        Me.Properties.Add("ParentCase_Project_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.[Long], True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.None, 0).ReadOnly = True
-        Me.Properties.Add("ParentCase_Number", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.[String], True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0).ReadOnly = True
-        Me.Properties.Add("ParentCase_CreationDate", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0).ReadOnly = True
-        Me.Properties.Add("ParentCase_ProjectTask_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.[Long], True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0).ReadOnly = True
-        Me.Properties.Add("ParentCase_Product_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.[Long], True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0).ReadOnly = True
-        Me.Properties.Add("ParentCase_ProductVariant_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.[Long], True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0).ReadOnly = True
-        Me.Properties.Add("ParentCase_AssignedTo_Personnel_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.[Long], True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0).ReadOnly = True
-        Me.Properties.Add("ParentCase_Status_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.[Long], True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0).ReadOnly = True
+        Me.Properties.Add("ParentCase_Project_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
+        Me.Properties.Add("ParentCase_Number", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
+        Me.Properties.Add("ParentCase_CreationDate", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
+        Me.Properties.Add("ParentCase_ProjectTask_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
+        Me.Properties.Add("ParentCase_Product_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
+        Me.Properties.Add("ParentCase_ProductVariant_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
+        Me.Properties.Add("ParentCase_AssignedTo_Personnel_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
+        Me.Properties.Add("ParentCase_Status_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
 
       Catch ex As Exception
         Portal.Trace.Log(ex, Me)

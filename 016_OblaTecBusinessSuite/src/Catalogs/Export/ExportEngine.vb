@@ -53,7 +53,7 @@ Namespace Catalogs.Export
                 ' The class names live on the parent catalog, which is opened read-only and always
                 ' closed again. If it cannot be read, the names stay empty and the built-in
                 ' exporters are used.
-                Catalog = m_BI.OpenItem(m_CatalogID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.ReadOnly, Nothing)
+                Catalog = m_BI.OpenItem(m_CatalogID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing)
                 m_ClassnamePrint = CStr(Catalog.Properties("Catalog_ClassnamePrint").Value)
                 m_ClassnameWeb = CStr(Catalog.Properties("Catalog_ClassnameWeb").Value)
 

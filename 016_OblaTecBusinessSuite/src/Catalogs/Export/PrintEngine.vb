@@ -323,7 +323,7 @@ Namespace Catalogs.Export
 							' Each item is opened read-only and closed in Finally, even when
 							' replacement fails or is cancelled.
 							Try
-								itm = m_Engine.BusinessItem.OpenItem(CLng(itemID), BusinessItem.OpenStyle.ReadOnly, Nothing)
+								itm = m_Engine.BusinessItem.OpenItem(CLng(itemID), BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 								WD.ReplaceBW2PlaceHolders(itm, CType(ReplaceItems(itemID), String), AdditionalFields, tags)
 								If m_Engine.Progress.Cancelled Then Throw New BW2CancelledException("UserCancelled", Nothing)
 							Finally
@@ -577,7 +577,7 @@ Namespace Catalogs.Export
 			Try
 				m_Engine.IncreaseProgress(m_Engine.BusinessItem.GetCaptionByKey("OpenTemplates"), "")
 
-				itm = m_Engine.BusinessItem.OpenItem(m_Engine.CatalogID, BusinessItem.OpenStyle.ReadOnly, Nothing)
+				itm = m_Engine.BusinessItem.OpenItem(m_Engine.CatalogID, BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 
 				Dim tpl As Attachment = Nothing
 				itm.Attachments.Fill()
@@ -617,7 +617,7 @@ Namespace Catalogs.Export
 					dimensionsIDs(i) = tb.GetValue(i, "Dimension_ID")
 					dimensionsBOIDs(i) = tb.GetValue(i, "Dimension_BOID")
 				Next
-				Dim dimensions() As BusinessItem = m_Engine.BusinessItem.Portal.OpenItems(dimensionsIDs, dimensionsBOIDs, BusinessItem.OpenStyle.ReadOnly, m_Engine.BusinessItem.Application.ProgressBarProvider, Nothing)
+				Dim dimensions() As BusinessItem = m_Engine.BusinessItem.Portal.OpenItems(dimensionsIDs, dimensionsBOIDs, BusinessItem.OpenStyle.OpenReadOnly, m_Engine.BusinessItem.Application.ProgressBarProvider, Nothing)
 				Try
 
 					For d As Integer = 0 To dimensions.GetUpperBound(0)
@@ -1384,7 +1384,7 @@ Namespace Catalogs.Export
 							idx(j) = tb.GetValue(j, 0)
 							typ(j) = tb.GetValue(j, 1)
 						Next
-						Dim itms() As BusinessItem = m_Engine.BusinessItem.Portal.OpenItems(idx, typ, BusinessItem.OpenStyle.ReadOnly, m_Engine.Progress, Nothing)
+						Dim itms() As BusinessItem = m_Engine.BusinessItem.Portal.OpenItems(idx, typ, BusinessItem.OpenStyle.OpenReadOnly, m_Engine.Progress, Nothing)
 						Try
 							For j As Integer = 0 To itms.GetUpperBound(0)
 								Dim doc As DocumentBase = itms(j)
@@ -1395,7 +1395,7 @@ Namespace Catalogs.Export
 							m_Engine.BusinessItem.Portal.CloseItems(itms, m_Engine.Progress)
 						End Try
 					Else
-						Dim doc As DocumentBase = m_Engine.BusinessItem.Portal.OpenItem(tb.GetValue(0, 0), BusinessItem.OpenStyle.ReadOnly, Nothing)
+						Dim doc As DocumentBase = m_Engine.BusinessItem.Portal.OpenItem(tb.GetValue(0, 0), BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 						Try
 							FileManager.ForceMove(doc.GetDocumentCopy, folder & "\" & doc.DisplayFilename)
 						Finally
@@ -1480,7 +1480,7 @@ Namespace Catalogs.Export
 			Try
 				If GetCatalogStructureTemplateID(ElementID) <> 0 Then Return True
 
-				If oArgItem Then itm = m_Engine.BusinessItem Else itm = m_Engine.BusinessItem.OpenItem(ElementID, BusinessItem.OpenStyle.ReadOnly, Nothing)
+				If oArgItem Then itm = m_Engine.BusinessItem Else itm = m_Engine.BusinessItem.OpenItem(ElementID, BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 				itm.Attachments.Fill()
 				If itm.Attachments.Count > 0 Then
 					Dim docExt As String = GetFileExtension(Extension)
@@ -1730,7 +1730,7 @@ Namespace Catalogs.Export
 					If oArgItem Then
 						itm = m_Engine.BusinessItem
 					Else
-						itm = m_Engine.BusinessItem.OpenItem(ElementID, BusinessItem.OpenStyle.ReadOnly, Nothing)
+						itm = m_Engine.BusinessItem.OpenItem(ElementID, BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 					End If
 
 					itm.Attachments.Fill()

@@ -265,10 +265,10 @@ Namespace Catalogs.Export
 						End If
 
 					Case DialogBase.Range.FromCurrent
-						m_Engine.BusinessItem.MsgBox("Not yet implemented", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+						m_Engine.BusinessItem.MsgBox("Not yet implemented", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 					Case DialogBase.Range.OnlyCurrent
-						m_Engine.BusinessItem.MsgBox("Not yet implemented", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+						m_Engine.BusinessItem.MsgBox("Not yet implemented", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
 				End Select
 
 			Next
@@ -282,11 +282,11 @@ Namespace Catalogs.Export
 					End If
 
 				Case DialogBase.Range.FromCurrent
-					m_Engine.BusinessItem.MsgBox("Not yet implemented", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+					m_Engine.BusinessItem.MsgBox("Not yet implemented", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 
 				Case DialogBase.Range.OnlyCurrent
-					m_Engine.BusinessItem.MsgBox("Not yet implemented", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+					m_Engine.BusinessItem.MsgBox("Not yet implemented", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 				Case Else
 					' Do nothing
@@ -1122,7 +1122,7 @@ Namespace Catalogs.Export
 				ImageFileName = CStr(Table.GetValue(i, "Document_Name"))
 				ImgTyp = CStr(Table.GetValue(i, "Document_Type"))
 
-				Dim Doc As Documents.DocumentBase = DirectCast(m_Engine.BusinessItem.OpenItem(CLng(Table.GetValue(i, "Document_ID")), BusinessItem.OpenStyle.Read, Nothing), Documents.DocumentBase)
+				Dim Doc As Documents.DocumentBase = DirectCast(m_Engine.BusinessItem.OpenItem(CLng(Table.GetValue(i, "Document_ID")), BusinessItem.OpenStyle.OpenReadOnly, Nothing), Documents.DocumentBase)
 
 				' Delete Old File
 				If iImageFilesUBound >= 0 Then

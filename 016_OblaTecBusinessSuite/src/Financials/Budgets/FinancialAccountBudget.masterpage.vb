@@ -50,17 +50,17 @@ Namespace Financials.Budgets
 			' " AND 0=1 AND " matches no rows until a filter change replaces it. All such
 			' fragments start and end with " AND " so they can be placed between other WHERE
 			' conditions.
-			Properties.Add("Runtime_FinancialDocumentItemWhere", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0).ManagedValue = " AND 0=1 AND "
-			Properties.Add("Runtime_FinancialAccountTypeFilter", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0).ManagedValue = GetSqlFinancialAccountTypeFilter("")
+			Properties.Add("Runtime_FinancialDocumentItemWhere", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).ManagedValue = " AND 0=1 AND "
+			Properties.Add("Runtime_FinancialAccountTypeFilter", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).ManagedValue = GetSqlFinancialAccountTypeFilter("")
 
-			Properties.Add("Filter_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, PropertyInfo.ContentType.None, 0)
-			Properties.Add("Filter_DateTo", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True, PropertyInfo.ContentType.None, 0)
+			Properties.Add("Filter_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Filter_DateTo", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
 
-			Properties.Add("Filter_CostUnit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, True, PropertyInfo.ContentType.None, 0).BrowseGUID = "538dabd9-d0fb-4d49-89b1-f0b3a3fe3fae"
-			Properties.Add("Filter_BusinessUnit_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, True, PropertyInfo.ContentType.None, 0).BrowseGUID = "2d049165-e6de-4f51-8c24-a9b3d80b887d"
-			Properties.Add("Filter_ProfitCenter_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, True, PropertyInfo.ContentType.None, 0).BrowseGUID = "986a0bd4-0141-41b0-b0d7-321aecd96a3f"
-			Properties.Add("Filter_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, True, PropertyInfo.ContentType.None, 0).BrowseGUID = "37fb636f-8d25-44f6-ac07-ca80c335963e"
-			Properties.Add("Filter_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, True, PropertyInfo.ContentType.None, 0).BrowseGUID = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e"
+			Properties.Add("Filter_CostUnit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = "538dabd9-d0fb-4d49-89b1-f0b3a3fe3fae"
+			Properties.Add("Filter_BusinessUnit_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = "2d049165-e6de-4f51-8c24-a9b3d80b887d"
+			Properties.Add("Filter_ProfitCenter_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = "986a0bd4-0141-41b0-b0d7-321aecd96a3f"
+			Properties.Add("Filter_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = "37fb636f-8d25-44f6-ac07-ca80c335963e"
+			Properties.Add("Filter_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0).BrowseGUID = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e"
 
 			SetDefaultValues()
 		End Sub
@@ -124,11 +124,11 @@ Namespace Financials.Budgets
 					Dim newDateFrom As Date = CDate(NewValue)
 					Dim dateTo As Date = CDate(Properties("FinancialAccountBudget_DateTo").Value)
 					If newDateFrom.Date > dateTo.Date Then
-						MsgBox("DateFromSmallerDateTo", "BudgetDateFromValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+						MsgBox("DateFromSmallerDateTo", "BudgetDateFromValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
 						cancel = True
 						Return
 					ElseIf newDateFrom.AddYears(1).Date <= dateTo.Date Then
-						MsgBox("BudgetPeriodMaxOneYear", "BudgetDateFromValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+						MsgBox("BudgetPeriodMaxOneYear", "BudgetDateFromValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
 						cancel = True
 						Return
 					End If
@@ -139,11 +139,11 @@ Namespace Financials.Budgets
 					Dim dateFrom As Date = CDate(Properties("FinancialAccountBudget_DateFrom").Value)
 					Dim newDateTo As Date = CDate(NewValue)
 					If dateFrom.Date > newDateTo.Date Then
-						MsgBox("DateFromSmallerDateTo", "BudgetDateToValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+						MsgBox("DateFromSmallerDateTo", "BudgetDateToValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
 						cancel = True
 						Return
 					ElseIf dateFrom.AddYears(1).Date <= newDateTo.Date Then
-						MsgBox("BudgetPeriodMaxOneYear", "BudgetDateToValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+						MsgBox("BudgetPeriodMaxOneYear", "BudgetDateToValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
 						cancel = True
 						Return
 					End If
@@ -176,7 +176,7 @@ Namespace Financials.Budgets
 					End If
 				End If
 				If cancel Then
-					MsgBox("DateFromWithinBudgetPeriod", "BudgetFilterDateFromValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+					MsgBox("DateFromWithinBudgetPeriod", "BudgetFilterDateFromValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
 					Exit Sub
 				End If
 			End If
@@ -204,7 +204,7 @@ Namespace Financials.Budgets
 			' the Filter_DateTo block or already set by the caller, and both cases show the filter
 			' end message.
 			If cancel Then
-				MsgBox("DateToWithinBudgetPeriod", "BudgetFilterDateToValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+				MsgBox("DateToWithinBudgetPeriod", "BudgetFilterDateToValidation", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				Exit Sub
 			End If
 
@@ -392,7 +392,7 @@ Namespace Financials.Budgets
 				copyScript.Execute()
 
 				If showCopy Then
-					Portal.OpenItem(itmCopy.GUID, BusinessItem.OpenStyle.InsertIntoCurrentWindow).Show()
+					Portal.OpenItem(itmCopy.GUID, BusinessItem.OpenStyle.Normal).Show()
 				End If
 			Finally
 				' Every item created here is closed, even when the copy fails.
@@ -474,11 +474,11 @@ Namespace Financials.Budgets
 		End Sub
 
 		Public Shared Sub AddFinancialAccountCalculationColumns(ByVal t As Table)
-			t.Columns.Add("FinancialAccountCalculation_Budget", DataTypeEnum.GenericNumber)
-			t.Columns.Add("FinancialAccountCalculation_BudgetTotal", DataTypeEnum.GenericNumber)
-			t.Columns.Add("FinancialAccountCalculation_CurrentAccountBalance", DataTypeEnum.GenericNumber)
-			t.Columns.Add("FinancialAccountCalculation_EstimatedAccountBalance", DataTypeEnum.GenericNumber)
-			t.Columns.Add("FinancialAccountCalculation_CompanyCurrency", DataTypeEnum.String)
+			t.Columns.Add("FinancialAccountCalculation_Budget", DataTypeEnum.tDecimal)
+			t.Columns.Add("FinancialAccountCalculation_BudgetTotal", DataTypeEnum.tDecimal)
+			t.Columns.Add("FinancialAccountCalculation_CurrentAccountBalance", DataTypeEnum.tDecimal)
+			t.Columns.Add("FinancialAccountCalculation_EstimatedAccountBalance", DataTypeEnum.tDecimal)
+			t.Columns.Add("FinancialAccountCalculation_CompanyCurrency", DataTypeEnum.tString)
 		End Sub
 
 		Public Shared Sub CalculateBudgetForTable(t As Table, portal As Portal, data As FinancialAccountBudgetCalculationData, companyId As Long)
@@ -594,7 +594,7 @@ Namespace Financials.Budgets
 			Dim Items() As BusinessItem = Nothing
 			Try
 				' Items are saved into the same script as the budget, so they are written with it.
-				Items = Portal.OpenItems(Me, aryFinancialAccountBudgetItemsID, aryFinancialAccountBudgetItemsBOID, BusinessItem.OpenStyle.OpenItemsTransaction, Nothing)
+				Items = Portal.OpenItems(Me, aryFinancialAccountBudgetItemsID, aryFinancialAccountBudgetItemsBOID, BusinessItem.OpenStyle.Normal, Nothing)
 
 				Dim dtFrom = CType(Properties("FinancialAccountBudget_DateFrom").Value, Date)
 				Dim dtTo = CType(Properties("FinancialAccountBudget_DateTo").Value, Date)
@@ -680,7 +680,7 @@ Namespace Financials.Budgets
 					' budget. A deleted item can no longer be read, so every delete invalidates
 					' the grid.
 					If checkItem Then 'Item create/update/delete
-						budgetItem = Portal.OpenItem(ItemID, BusinessItem.OpenStyle.OpenClosedItem, Nothing)
+						budgetItem = Portal.OpenItem(ItemID, BusinessItem.OpenStyle.Normal, Nothing)
 						If budgetItem IsNot Nothing Then
 							If CType(budgetItem.Properties("FinancialAccountBudgetItem_FinancialAccountBudget_ID").Value, Long) = ID Then
 								CType(Host.Control("TreeGridBudgetCalculation"), TreeGrid).InvalidateData()
@@ -699,7 +699,7 @@ Namespace Financials.Budgets
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.AllowSaveNew)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SetEditStatus_Editing()
 			' Each status action sets the status, recomputes the locks and then saves.
 			Properties("FinancialAccountBudget_Status_Dimension_ID").ManagedValue = Portal.GetItemIDbyGUID("3bfae7b1-9dd1-4735-a049-9932dade22c8") 'In Bearbeitung
@@ -707,26 +707,26 @@ Namespace Financials.Budgets
 			Save()
 		End Sub
 
-		<CallableAction(CallableActionMode.AllowSaveNew)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SetEditStatus_Released()
 			Properties("FinancialAccountBudget_Status_Dimension_ID").ManagedValue = Portal.GetItemIDbyGUID("5c34a95e-412f-4bf9-9615-3341b67af528") 'Freigegeben
 			SetReadOnly()
 			Save()
 		End Sub
 
-		<CallableAction(CallableActionMode.AllowSaveNew)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SetEditStatus_Closed()
 			Properties("FinancialAccountBudget_Status_Dimension_ID").ManagedValue = Portal.GetItemIDbyGUID("fa9a179b-180a-4570-9490-775417538484") 'Geschlossen
 			SetReadOnly()
 			Save()
 		End Sub
 
-		<CallableAction(CallableActionMode.AllowSaveNew)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub CopyBudget()
 			Me.DeepClone(True)
 		End Sub
 
-		<CallableAction(CallableActionMode.AllowSaveNew)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub Report()
 			Dim loadsame() As String = {"FinancialAccountBudget_Filter_Active", "FinancialAccountBudget_Filter_Passive", "FinancialAccountBudget_Filter_Income", "FinancialAccountBudget_Filter_Expense"}
 			Dim loadfromprops() As String = {"Filter_DateFrom", "Filter_DateTo", "Filter_CostUnit_ID", "Filter_BusinessUnit_Dimension_ID", "Filter_ProfitCenter_Dimension_ID", "Filter_Project_ID", "Filter_Personnel_ID",
@@ -736,7 +736,7 @@ Namespace Financials.Budgets
 				' The Runtime_ copies of the type flags are created only once. Later values come
 				' back from the dialog through loadfromprops.
 				If Not Properties.Exists("Runtime_" & strFieldToLoad) Then
-					Properties.Add("Runtime_" & strFieldToLoad, BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0).ManagedValue = Properties(strFieldToLoad).Value
+					Properties.Add("Runtime_" & strFieldToLoad, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0).ManagedValue = Properties(strFieldToLoad).Value
 				End If
 			Next
 			Try
@@ -759,11 +759,11 @@ Namespace Financials.Budgets
 						' Both report filter properties are built only on the first report run.
 						' Later runs keep their first value.
 						If Not Properties.Exists("Runtime_Report_FinancialDocumentItemWhere") Then
-							Properties.Add("Runtime_Report_FinancialDocumentItemWhere", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0).ManagedValue = GetSqlFinancialDocumentItemWhere()
+							Properties.Add("Runtime_Report_FinancialDocumentItemWhere", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).ManagedValue = GetSqlFinancialDocumentItemWhere()
 						End If
 
 						If Not Properties.Exists("Runtime_Report_FinancialAccountTypeFilter") Then
-							Properties.Add("Runtime_Report_FinancialAccountTypeFilter", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0).ManagedValue = GetSqlFinancialAccountTypeFilter("Runtime_")
+							Properties.Add("Runtime_Report_FinancialAccountTypeFilter", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).ManagedValue = GetSqlFinancialAccountTypeFilter("Runtime_")
 						End If
 
 						' The budget ID is passed as both ID arrays.

@@ -36,8 +36,8 @@ Namespace Financials.Budgets
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Properties.Add("Runtime_AccountChart_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True, PropertyInfo.ContentType.None, 0)
+            Properties.Add("Runtime_AccountChart_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 
             ' Only when created under a parent BusinessItem of this business object GUID are the
             ' budget's ID, period, dimension and company currency copied from it. Otherwise

@@ -78,7 +78,7 @@ WHERE PurchaseDocument_ID IN ({String.Join(",", parameters.DocumentIds)})")
                     ' the second negative, all others zero. The check query returns a row, and so
                     ' fails, when the sum is non-zero.
                     dbs.AddSelect("costReductionOrAdditionalCostSaldo", ReplaceSQL("SELECT COALESCE(SUM(CASE WHEN PurchaseDocument_BOID IN ([{GetBusinessObjectMemberIDs(4cc37df5-22b3-4e5f-b6d2-7e5a0ea0daab)}]) THEN PurchaseDocument_AmountTotal WHEN PurchaseDocument_BOID IN ([{GetBusinessObjectMemberIDs(6695f1e8-8e7c-4bf0-9cde-94aa4f77da55)}]) THEN -PurchaseDocument_AmountTotal ELSE 0 END),0) AS value FROM terpPurchaseDocuments WHERE PurchaseDocument_DebtorRelationGuid = " & CDBStr(parameters.ClearingRelationGuid), True, Nothing, False))
-                    dbs.AddCheck(CheckType.CheckQuery, "SELECT 1 WHERE [{ResultSet.costReductionOrAdditionalCostSaldo.value}] <> 0")
+                    dbs.AddCheck(CheckType.Empty, "SELECT 1 WHERE [{ResultSet.costReductionOrAdditionalCostSaldo.value}] <> 0")
                 End If
 
                 ' This runs last so that its per-account saldo also covers the cost documents
@@ -140,7 +140,7 @@ WHERE PurchaseDocument_ID IN ({String.Join(",", parameters.DocumentIds)})")
             ' The query returns the id of any document that is outside the clearable group,
             ' belongs to another company, site, currency or account, or is not released. Any
             ' returned row fails the check.
-            dbs.AddCheck(CheckType.CheckQuery, sbWhereClause.ToString)
+            dbs.AddCheck(CheckType.Empty, sbWhereClause.ToString)
 
             sbWhereClause.Length = 0
             sbWhereClause.Append("SELECT 1 FROM terpPurchaseDocuments WHERE PurchaseDocument_ID IN (")
@@ -149,7 +149,7 @@ WHERE PurchaseDocument_ID IN ({String.Join(",", parameters.DocumentIds)})")
             sbWhereClause.Append(BusinessProperty.GetTimeStamp(paymentDate, DateFormat.GeneralDate))
             dbs.AddMark("CreditorClearing.PaymentDate")
             ' No document may be dated after the payment date.
-            dbs.AddCheck(CheckType.CheckQuery, sbWhereClause.ToString)
+            dbs.AddCheck(CheckType.Empty, sbWhereClause.ToString)
 
             If checkZeroBalance Then
                 dbs.AddMark("CreditorClearing.NonZeroBalance") 'Ensure final balance after part payment is zero
@@ -157,7 +157,7 @@ WHERE PurchaseDocument_ID IN ({String.Join(",", parameters.DocumentIds)})")
                 ' those in the second negative. Example: an invoice of 100 and a payment of 100
                 ' give 0 and pass, while 100 against 90 gives 10 and fails.
                 dbs.AddSelect("saldo", ReplaceSQL("SELECT COALESCE(SUM(CASE WHEN PurchaseDocument_BOID IN ([{GetBusinessObjectMemberIDs(4cc37df5-22b3-4e5f-b6d2-7e5a0ea0daab)}]) THEN PurchaseDocument_AmountTotal WHEN PurchaseDocument_BOID IN ([{GetBusinessObjectMemberIDs(6695f1e8-8e7c-4bf0-9cde-94aa4f77da55)}]) THEN -PurchaseDocument_AmountTotal ELSE 0 END),0) AS value FROM terpPurchaseDocuments WHERE PurchaseDocument_ID IN (" & commaSeparatedDocumentIds & ")", True, Nothing, False))
-                dbs.AddCheck(CheckType.CheckQuery, "SELECT 1 WHERE [{ResultSet.saldo.value}] <> 0")
+                dbs.AddCheck(CheckType.Empty, "SELECT 1 WHERE [{ResultSet.saldo.value}] <> 0")
             End If
 
             dbs.AddMark("Invoice: UPDATE" & AccountID)
@@ -173,7 +173,7 @@ WHERE PurchaseDocument_ID IN ({String.Join(",", parameters.DocumentIds)})")
             For Each docUID As ItemUniqueId In listDocumentsIds
                 ' Each cleared document gets a write mutation and a clearing server event.
                 dbs.AddWriteMutation(docUID.Id.ToString(), docUID.Boid)
-                Portal.PostServerEvent(dbs, ServerEventEnum.SolvaClearing, docUID.Id.ToString, docUID.Boid.ToString, Portal.User.ID, Long.MaxValue, "", "")
+                Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, docUID.Id.ToString, docUID.Boid.ToString, Portal.User.ID, Long.MaxValue, "", "")
             Next
 
             dbs.AddSQL("DELETE FROM tbw2ItemsLocks WHERE ItemLock_Item_ID IN (SELECT PurchaseDocument_ID FROM terpPurchaseDocuments WHERE PurchaseDocument_ID IN (" & commaSeparatedDocumentIds & "))")

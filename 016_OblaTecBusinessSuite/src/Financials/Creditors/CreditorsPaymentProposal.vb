@@ -26,7 +26,7 @@ Namespace Financials.Creditors
     ''' <exclude/>
     Protected Overrides Function GetRelatedDocumentsAmount(documentId As Int64) As Decimal
       ' The document is opened only to read its account and currency, and it is closed in Finally.
-      Dim doc As BusinessItem = Portal.OpenItem(documentId, BusinessItem.OpenStyle.StandardForRebuild, Nothing)
+      Dim doc As BusinessItem = Portal.OpenItem(documentId, BusinessItem.OpenStyle.Normal, Nothing)
       Dim accountId As Int64 = CType(doc.Properties(m_Prefix & "Document_Account_ID").Value, Int64)
       Dim currencyId As Int64 = CType(doc.Properties(m_Prefix & "Document_Currency_ID").Value, Int64)
       Dim result As Decimal = 0D

@@ -52,7 +52,7 @@ Namespace Financials.Creditors
             Next
 
             ' This defaults to True and is switched by the filter toolbar handler below.
-            Properties.Add("Runtime_SearchActiveOnly", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Properties.Add("Runtime_SearchActiveOnly", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
         End Sub
 
@@ -154,7 +154,7 @@ Namespace Financials.Creditors
                         ' CreatePayment returns Nothing when no payment could be built from the
                         ' document, and this is reported to the user.
                         If biPayment Is Nothing Then
-                            MsgBox("CouldNotCreatePayment", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                            MsgBox("CouldNotCreatePayment", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Else
                             biPayment.Show()
                         End If
@@ -164,7 +164,7 @@ Namespace Financials.Creditors
                         ' Nothing from CreateRefund means no refund was created.
                         Dim newItem As BusinessItem = CreateRefund(tg2.SelectedItemID, Me)
                         If newItem Is Nothing Then
-                            MsgBox("CouldNotCreateRefund", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                            MsgBox("CouldNotCreateRefund", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Else
                             newItem.Show()
                         End If
@@ -180,16 +180,16 @@ Namespace Financials.Creditors
                             ' An ID of 0 for the account, site or currency stops the clearing,
                             ' because the clearing item needs all three.
                             If accountID = 0 OrElse purchasedocument_CompanySite_ID = 0 OrElse purchasedocument_Currency_ID = 0 Then
-                                Me.MsgBox("NoAccountOrCompanySite", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                                Me.MsgBox("NoAccountOrCompanySite", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                             Else
                                 ' Documents still in editing, and documents already in a payment
                                 ' order, are refused before a clearing item is created.
                                 If CLng(tgMain.InnerTable.GetValue(BuranRow, "PurchaseDocument_Edit_Status_Dimension_ID")) = SalesPurchaseBase.DocumentEditStatus.ID.Editing Then
-                                    Me.MsgBox("DocumentNotReleased", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                                    Me.MsgBox("DocumentNotReleased", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                                     Return
                                 End If
                                 If CLng(tgMain.InnerTable.GetValue(BuranRow, "PurchaseDocument_Invoice_Status_Dimension_ID")) = Nortavex.Business.Constants.Purchase.Dimensions.InvoiceStatusInPaymentOrder.Id Then
-                                    Me.MsgBox("DocumentWithStatusDTAerfasst", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                                    Me.MsgBox("DocumentWithStatusDTAerfasst", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                                     Return
                                 End If
 

@@ -19,7 +19,7 @@ Namespace Financials.Creditors
             MyBase.OnCreate()
 
             ' Added at create time, because SetFormattedIban requires both properties to exist.
-            Me.Properties.Add("Runtime_AccountPaymentDetail_IBAN", BusinessProperty.BusinessPropertyDataTypeEnum.text, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Text, 0)
+            Me.Properties.Add("Runtime_AccountPaymentDetail_IBAN", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             SetFormattedIban("AccountPaymentDetail_AccountNumber", "Runtime_AccountPaymentDetail_IBAN")
         End Sub
 

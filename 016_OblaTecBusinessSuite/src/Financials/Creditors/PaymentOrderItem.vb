@@ -8,12 +8,12 @@ Namespace Financials.Creditors
     Public Class PaymentOrderItem
         Inherits PaymentOrderItemBase
 
-        <CallableAction(CallableActionMode.ShowDetailView)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ChangePaymentDate(ByVal aci As ActionCallerInfo)
             PaymentOrderItemBase.ChangePaymentDate(aci, "Purchase")
         End Sub
 
-        <CallableAction(CallableActionMode.ShowDetailView)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ChangeExchangeRate(ByVal aci As ActionCallerInfo)
             PaymentOrderItemBase.ChangeExchangeRate(aci, "Purchase")
         End Sub

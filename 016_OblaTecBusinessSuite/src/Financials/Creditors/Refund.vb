@@ -57,7 +57,7 @@ Namespace Financials.Creditors
             End Select
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.ExecuteOnServerProcess)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)>
         Public Sub ChangeAddress()
             With Me.Properties("PurchaseDocument_Account_ID")
                 ' Lets the user choose another account, excluding the current one from the list. A
@@ -69,7 +69,7 @@ Namespace Financials.Creditors
             End With
         End Sub
 
-        <CallableAction(CallableActionMode.ExecuteOnServerProcess)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetEditStatusReleased()
             ' lock back if needed
             Me.Properties(Me.Prefix & "Document_Edit_Status_Dimension_ID").ManagedValue = BusinessSuite.SalesPurchaseBase.DocumentEditStatus.ID.Released
@@ -80,7 +80,7 @@ Namespace Financials.Creditors
             Me.SetReadOnly()
         End Sub
 
-        <CallableAction(CallableActionMode.ExecuteOnServerProcess)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetEditStatusInProcess()
             ' The base hook runs first. ReadOnly is cleared so the edit status can be written, and
             ' SetReadOnly is applied again after saving.

@@ -38,7 +38,7 @@ Namespace Financials.Debtors
                 End If
                 ' Account turnover is regenerated for each charge after the update, since its
                 ' account may have changed.
-                Portal.PostServerEvent(dbs, ServerEventEnum.CRC99_GenerateAccountTurnOver,
+                Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent,
                                        "[{ResultSet.Charges.SalesDocument_ID}]",
                                        "[{ResultSet.Charges.SalesDocument_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
             End If

@@ -79,13 +79,13 @@ Namespace Financials.Debtors
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 			Dim menutmp As InfoMenuItem
-			Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True) ' Konto
-			Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True) ' Währung
-			Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True) ' Mandant
-			Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True) ' Unternehmen
-			Properties.Add("Runtime_DebtorRelationGuid", BusinessProperty.BusinessPropertyDataTypeEnum.ObjectLink, True)
-			Properties.Add("Runtime_Saldo_Total", BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True)
-			Properties.Add("Runtime_Saldo_Negativ", BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True)
+			Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True) ' Konto
+			Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True) ' Währung
+			Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True) ' Mandant
+			Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True) ' Unternehmen
+			Properties.Add("Runtime_DebtorRelationGuid", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
+			Properties.Add("Runtime_Saldo_Total", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+			Properties.Add("Runtime_Saldo_Negativ", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 			Menus.Add("Close", "Close")
 			Menus.Add("SavePaymentClose", "SavePaymentClose", "flag-complete")
 			Menus.Add("AddItems", "AddItemToPayment", "arrowdown")
@@ -381,7 +381,7 @@ Namespace Financials.Debtors
 			Menu = Nothing
 		End Sub
 
-		<CallableAction(CallableActionMode.Callable)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub AddItems()
 			Dim TG1 As TreeGrid = CType(Host.Control("TG1"), TreeGrid)
 			' Each call moves every row of the open list whose debtor relation matches this value,
@@ -397,7 +397,7 @@ Namespace Financials.Debtors
 			RefreshData()
 		End Sub
 
-		<CallableAction(CallableActionMode.Callable)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub RemoveItems()
 			Dim TG2 As TreeGrid = CType(Host.Control("TG2"), TreeGrid)
 			m_ids.Remove(TG2.SelectedItemID)

@@ -53,7 +53,7 @@ Namespace Financials.Debtors
 
             ' This defaults to True and is kept in sync with the active-only filter in
             ' m_FilterToolbar_SelectedFilterChanged.
-            Properties.Add("Runtime_SearchActiveOnly", BusinessProperty.BusinessPropertyDataTypeEnum.bntBoolean, True)
+            Properties.Add("Runtime_SearchActiveOnly", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
         End Sub
 
 

@@ -80,7 +80,7 @@ WHERE SalesDocument_ID IN ({0})", String.Join(",", parameters.DocumentIds)))
 					dbs.AddSelect("additionalRevenueOrPaymentReductionSaldo",
 						ReplaceSQL("SELECT COALESCE(SUM(CASE WHEN [{SQLTemplate.SalesDocuments.WhereDebtorsOpenDebtorsPositiveSaldo}] THEN SalesDocument_AmountTotal WHEN [{SQLTemplate.SalesDocuments.WhereDebtorsOpenDebtorsNegativeSaldo}] THEN -SalesDocument_AmountTotal ELSE 0 END),0) AS value FROM terpSalesDocuments WHERE SalesDocument_DebtorRelationGuid = " _
 						& CDBStr(parameters.ClearingRelationGuid), True))
-					dbs.AddCheck(CheckType.ExpectNoResults, "SELECT 1 WHERE [{ResultSet.additionalRevenueOrPaymentReductionSaldo.value}] <> 0")
+					dbs.AddCheck(CheckType.Empty, "SELECT 1 WHERE [{ResultSet.additionalRevenueOrPaymentReductionSaldo.value}] <> 0")
 
 
 				End If
@@ -166,7 +166,7 @@ WHERE SalesDocument_ID IN ({0})", String.Join(",", parameters.DocumentIds)))
 			sb.Append(")")
 
 			dbs.AddMark("DebtorClearing.IncompatibleDocuments")
-			dbs.AddCheck(CheckType.ExpectNoResults, sb.ToString())
+			dbs.AddCheck(CheckType.Empty, sb.ToString())
 
 			sb.Length = 0
 			sb.Append("SELECT 1 FROM terpSalesDocuments WHERE SalesDocument_ID IN (")
@@ -175,7 +175,7 @@ WHERE SalesDocument_ID IN ({0})", String.Join(",", parameters.DocumentIds)))
 			sb.Append(BusinessObjects.BusinessProperty.GetTimeStamp(paymentDate, DateFormat.GeneralDate))
 
 			dbs.AddMark("DebtorClearing.PaymentDate")
-			dbs.AddCheck(CheckType.ExpectNoResults, sb.ToString())
+			dbs.AddCheck(CheckType.Empty, sb.ToString())
 
 			If checkZeroBalance Then
 				dbs.AddMark("DebtorClearing.NonZeroBalance")
@@ -184,7 +184,7 @@ WHERE SalesDocument_ID IN ({0})", String.Join(",", parameters.DocumentIds)))
 				dbs.AddSelect("saldo",
 											ReplaceSQL("SELECT COALESCE(SUM(CASE WHEN [{SQLTemplate.SalesDocuments.WhereDebtorsOpenDebtorsPositiveSaldo}] THEN SalesDocument_AmountTotal WHEN [{SQLTemplate.SalesDocuments.WhereDebtorsOpenDebtorsNegativeSaldo}] THEN -SalesDocument_AmountTotal ELSE 0 END),0) AS value FROM terpSalesDocuments WHERE SalesDocument_ID IN (" _
 										   & ids & ")", True))
-				dbs.AddCheck(CheckType.ExpectNoResults, "SELECT 1 WHERE [{ResultSet.saldo.value}] <> 0")
+				dbs.AddCheck(CheckType.Empty, "SELECT 1 WHERE [{ResultSet.saldo.value}] <> 0")
 			End If
 
 			dbs.AddMark("Invoice: UPDATE" & AccountID)
@@ -200,7 +200,7 @@ WHERE SalesDocument_ID IN ({0})", String.Join(",", parameters.DocumentIds)))
 
 				dbs.AddWriteMutation(documentId.ToString, documentBoId)
 
-				Me.Portal.PostServerEvent(dbs, ServerEventEnum.Delete, documentId, documentBoId, Portal.User.ID)
+				Me.Portal.PostServerEvent(dbs, ServerEventEnum.DeleteEvent, documentId, documentBoId, Portal.User.ID)
 			Next
 
 			' A Static local is shared by every call and every instance. Each call therefore adds

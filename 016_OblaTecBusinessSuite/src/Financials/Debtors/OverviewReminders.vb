@@ -273,9 +273,9 @@ Namespace Financials.Debtors
                 ' A single summary message; the details of failed accounts are only in the trace
                 ' log.
                 If SomeReminderFailed Then
-                    MsgBox("ErrorOnReminding", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OK, Nothing, "")
+                    MsgBox("ErrorOnReminding", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Else
-                    MsgBox("FinishReminding", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                    MsgBox("FinishReminding", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 End If
             End Try
         End Sub

@@ -132,7 +132,7 @@ Public Class OverviewSalesReminders
                         Me.Portal.Trace.Log(ex, Me)
                         ' Reminders completed before the failure stay completed, and the grid is
                         ' not refreshed in that case.
-                        Me.MsgBox("CouldNotCompleteDocuments", "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.ExclamationMark, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+                        Me.MsgBox("CouldNotCompleteDocuments", "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Exclamation, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
                     Finally
                         ' Runs on success and failure, so the progress bar never stays visible.
                         Me.Application.StatusProgressVisible = False
@@ -142,7 +142,7 @@ Public Class OverviewSalesReminders
     End Sub
 
     Private Sub CloseReminder(itemId As Long)
-        Dim salesReminder As SalesReminder = Me.OpenTypedItem(Of SalesReminder)(itemId, Nortavex.Business.Constants.Sales.Objects.Reminder.Id, BusinessItem.OpenStyle.Open)
+        Dim salesReminder As SalesReminder = Me.OpenTypedItem(Of SalesReminder)(itemId, Nortavex.Business.Constants.Sales.Objects.Reminder.Id, BusinessItem.OpenStyle.Normal)
         Try
             ' The Finally closes the opened reminder even when completing it throws.
             salesReminder.CompleteWithoutClearing()

@@ -94,7 +94,7 @@ Namespace Financials.Debtors
 				End If
 				' The event is queued after the UPDATE in the same script and points at the same
 				' Charges rows.
-				Portal.PostServerEvent(dbs, ServerEventEnum.UpdateCharges, "[{ResultSet.Charges.SalesDocument_ID}]", "[{ResultSet.Charges.SalesDocument_BOID}]", Int64.MaxValue, Int64.MaxValue, "", "")
+				Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, "[{ResultSet.Charges.SalesDocument_ID}]", "[{ResultSet.Charges.SalesDocument_BOID}]", Int64.MaxValue, Int64.MaxValue, "", "")
 			End If
 		End Sub
 

@@ -9,12 +9,12 @@ Namespace Financials.Debtors
     Public Class PaymentOrderItem
         Inherits PaymentOrderItemBase
 
-        <CallableAction(CallableActionMode.Static)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ChangePaymentDate(aci As ActionCallerInfo)
             PaymentOrderItemBase.ChangePaymentDate(aci, "Sales")
         End Sub
 
-        <CallableAction(CallableActionMode.Static)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ChangeExchangeRate(aci As ActionCallerInfo)
             PaymentOrderItemBase.ChangeExchangeRate(aci, "Sales")
         End Sub

@@ -154,7 +154,7 @@ AND SalesDocument_Edit_Status_Dimension_ID NOT IN ({1}, {2}, {3})",
 			Dim remindersCount = CInt(GetSQLValue(countSelectSql))
 			If remindersCount > 1 Then
 				If Portal.Application.Interactive Then
-					MsgBox("CollectiveReminders.NoPaymentSlip", "Prime", MessageBoxStyle.OK, MessageBoxButtonStyle.OK, Nothing, "")
+					MsgBox("CollectiveReminders.NoPaymentSlip", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				End If
 				Return 0
 			End If

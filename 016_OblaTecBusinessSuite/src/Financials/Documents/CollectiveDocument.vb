@@ -17,7 +17,7 @@ Public Class CollectiveDocument
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
 
-        Dim propCurrency = Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Object, True, PropertyInfo.ContentType.None, 0)
+        Dim propCurrency = Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
         With propCurrency
             .BrowseGUID = "f868ae80-3f70-408a-84ed-080733bd1af5"
             .RequiresValue = True
@@ -53,7 +53,7 @@ Public Class CollectiveDocument
                 End Try
             End With
 
-            Dim propCurrencyRate = Properties.Add("Runtime_Input_CurrencyRate", BusinessProperty.BusinessPropertyDataTypeEnum.Amount, True, PropertyInfo.ContentType.None, 0)
+            Dim propCurrencyRate = Properties.Add("Runtime_Input_CurrencyRate", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
             With propCurrencyRate
                 .RequiresValue = True
                 .MustNotSave = False
@@ -237,7 +237,7 @@ Public Class CollectiveDocument
                     For Each bi As BusinessItem In Application.BusinessItems().GetWindowedItems()
                         If bi.Properties.Exists("FinancialDocumentItem_FinancialDocument_ID") AndAlso CType(bi.Properties("FinancialDocumentItem_FinancialDocument_ID").Value, Long) = ID Then
                             cancel = True
-                            MsgBox("NoCurrencyRateChange", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                            MsgBox("NoCurrencyRateChange", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                             Exit Sub
                         End If
                     Next
@@ -246,7 +246,7 @@ Public Class CollectiveDocument
                     ' reach the entries.
                     If Not CanSave() Then
                         cancel = True
-                        MsgBox("RateChangeRequiresSavingDocument", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                        MsgBox("RateChangeRequiresSavingDocument", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Exit Sub
                     End If
 
@@ -331,7 +331,7 @@ Public Class CollectiveDocument
             If tbl.RowCount > 0 Then
                 For i As Integer = 0 To tbl.RowCount - 1
                     Dim itemId As Long = tbl.GetValue(i, "FinancialDocumentItem_ID")
-                    Dim bp As AccountingEntry = CType(OpenItem(itemId, bo, BusinessItem.OpenStyle.Edit), AccountingEntry)
+                    Dim bp As AccountingEntry = CType(OpenItem(itemId, bo, BusinessItem.OpenStyle.OpenForWrite), AccountingEntry)
 
                     ' An explicit rate is copied to each entry; a date-only change lets each entry
                     ' recompute its own rates.

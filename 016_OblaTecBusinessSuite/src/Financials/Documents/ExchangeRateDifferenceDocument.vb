@@ -32,14 +32,14 @@ Namespace Financials.Documents
 
             Menus.Add("CreateAccountingEntries", "CreateAccountingEntries", "financialentryitem1").Enabled = Not [ReadOnly]
 
-            With Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.ValueLink, True) ' Right below the date property
+            With Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True) ' Right below the date property
                 .BrowseGUID = "f868ae80-3f70-408a-84ed-080733bd1af5"
                 .RequiresValue = True
             End With
 
-            Properties.Add("Runtime_Input_CurrencyRate", BusinessProperty.BusinessPropertyDataTypeEnum.FloatingDecimal, True).RequiresValue = True
+            Properties.Add("Runtime_Input_CurrencyRate", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True).RequiresValue = True
 
-            Properties.Add("Runtime_CurrencyRate", BusinessProperty.BusinessPropertyDataTypeEnum.FloatingDecimal, True).RequiresValue = True
+            Properties.Add("Runtime_CurrencyRate", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True).RequiresValue = True
 
             If ID Then
                 Dim mytable As Tools.Table = GetTable("SELECT MAX(FinancialDocumentItem_Currency_ID) AS CurrID, MAX(FinancialDocumentItem_Input_CurrencyRate) AS InputRate, MAX(FinancialDocumentItem_CurrencyRate) AS Rate FROM terpFinancialDocumentsItems WHERE FinancialDocumentItem_FinancialDocument_ID=" & ID)
@@ -415,14 +415,14 @@ Namespace Financials.Documents
                 ' nothing is shown.
                 Select Case CStr(ex.Mark)
                     Case "FinancialAccounts"
-                        MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Error)
+                        MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Critical)
                     Case "DocumentDate"
-                        MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Error)
+                        MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Critical)
                 End Select
             Catch ex As BW2Browser.BusinessObjects.BW2DataException
                 OnDataException(ex, False)
             Catch ex As Exception
-                MsgBox(ex.Message, "Prime", MessageBoxStyle.Error)
+                MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical)
             Finally
                 ' Runs on both success and failure, so Silent, the progress bar and the hourglass
                 ' never stay set.

@@ -99,7 +99,7 @@ Namespace Financials.Documents
             Me.TaxCalculator = ContainerFactory.GetItem(Of ITaxCalculator)(Nothing)
 
             ' This runtime flag defaults to False; CopyItem sets it True on items it creates.
-            Me.Properties.Add("Runtime_IsGeneratedByCopyItem", BusinessProperty.BusinessPropertyDataTypeEnum.bit, True, Nothing, 0).Value = False
+            Me.Properties.Add("Runtime_IsGeneratedByCopyItem", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Nothing, 0).Value = False
 
             ' Only active companies allowed for the Financials role are valid. A site must belong
             ' to the chosen company, unless no company is set, and that company must be active.
@@ -118,13 +118,13 @@ Namespace Financials.Documents
                         Dim result As MessageBoxButton
 
                         If CanSave() Then
-                            result = Me.MsgBox("SaveDiscardChangesCancel", "Save", MessageBoxStyle.Question, MessageBoxButtonStyle.ThreeButtons, Nothing, "Save;DiscardChanges;Cancel")
+                            result = Me.MsgBox("SaveDiscardChangesCancel", "Save", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNoCancel, Nothing, "Save;DiscardChanges;Cancel")
                         Else
-                            result = Me.MsgBox("DiscardChangesCancel", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.TwoButtons, Nothing, "DiscardChanges;Cancel")
+                            result = Me.MsgBox("DiscardChangesCancel", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.OKCancel, Nothing, "DiscardChanges;Cancel")
                         End If
                         Select Case result
 
-                            Case MessageBoxButton.Save
+                            Case MessageBoxButton.Yes
                                 ' m_saving stops the Save inside SetStatusReleased from
                                 ' re-entering this prompt. The Finally clears it even when the
                                 ' release throws.
@@ -143,7 +143,7 @@ Namespace Financials.Documents
                                 ' base save must not run again.
                                 DontSave = True
 
-                            Case MessageBoxButton.Discard, MessageBoxButton.Remove
+                            Case MessageBoxButton.No, MessageBoxButton.OK
 
                                 ' ID, BusinessObject and Portal are read before Close, so the
                                 ' delete uses values taken while the item was still open.
@@ -391,7 +391,7 @@ WHERE FinancialDocument_ID = {itemId}
 "
             deleteInfo.AdditionalDBScript.AddSQL(strSQL)
 
-            Dim se As New ServerEventInfo(ServerEventEnum.Delete, itemId, itemBoid, deleteInfo.Portal.User.ID, Long.MaxValue, String.Empty, String.Empty)
+            Dim se As New ServerEventInfo(ServerEventEnum.DeleteEvent, itemId, itemBoid, deleteInfo.Portal.User.ID, Long.MaxValue, String.Empty, String.Empty)
             se.DataDictionary = BusinessSuiteBase.GetItemAssignmentEventDetailsOnDelete(deleteInfo.Portal, itemId, itemBoid)
             ' The server event is posted into the same additional script, so it goes out with the
             ' status update.
@@ -444,7 +444,7 @@ WHERE FinancialDocument_ID = {itemId}
             Return True
         End Function
 
-        <CallableAction(CallableActionMode.NoCheckBeforeSave)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub SetStatusInProcess()
             Dim newItem As BusinessItem = CreateCopyInProcess()
             If newItem IsNot Nothing Then
@@ -488,7 +488,7 @@ WHERE FinancialDocument_ID = {itemId}
             ' a new one.
             If OldFDID <> 0 Then
                 'we already have an edit copy -> ask if we should delete it and generate a new one
-                Dim oldfditem As BusinessItem = Me.Portal.OpenItem(OldFDID, OldFDItemBOID, BusinessItem.OpenStyle.Hide)
+                Dim oldfditem As BusinessItem = Me.Portal.OpenItem(OldFDID, OldFDItemBOID, BusinessItem.OpenStyle.Normal)
                 If MyBase.Ask(Of IInteractive)(YesNoResult.Yes, "RestoreAccountingEntries", "Prime", False, Nothing, Nothing) = YesNoResult.Yes Then
                     'use it
                     Return CType(oldfditem, FinancialDocumentBase)
@@ -508,7 +508,7 @@ WHERE FinancialDocument_ID = {itemId}
             Return result
         End Function
 
-        <CallableAction(CallableActionMode.NoCheckBeforeSave)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub SetStatusReleased()
             ' Callers read m_CouldSave after this call to tell whether the release went through.
             ' It is set True only on the two success paths, so every early Return, Exit Sub or
@@ -537,9 +537,9 @@ WHERE FinancialDocument_ID = {itemId}
                 Catch ex As PelriVexException When TypeOf ex.Mark Is String
                     Select Case CStr(ex.Mark)
                         Case "FinancialAccounts"
-                            Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OneButton, Nothing, "")
+                            Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Case "DocumentDate"
-                            Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OneButton, Nothing, "")
+                            Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     End Select
                 Catch ex As OblaTec.BW2Browser.BusinessObjects.BW2DataException
                     OnDataException(ex, False)
@@ -589,9 +589,9 @@ WHERE FinancialDocument_ID = {itemId}
                                 ' Opening the source document fails with BW2SecurityException when
                                 ' it is locked. The copy is then kept as saved and nothing is
                                 ' merged.
-                                pFDI = Me.OpenItem(FinancialDocumentItemSourceID, BusinessItem.OpenStyle.Hide, Nothing)
+                                pFDI = Me.OpenItem(FinancialDocumentItemSourceID, BusinessItem.OpenStyle.Normal, Nothing)
                             Catch ex As BW2SecurityException
-                                Me.MsgBox("ItemIsLocked", "BW2ItemLocked", MessageBoxStyle.Information, MessageBoxButtonStyle.OneButton, Nothing, "")
+                                Me.MsgBox("ItemIsLocked", "BW2ItemLocked", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                                 Exit Sub
                             End Try
 
@@ -619,9 +619,9 @@ WHERE FinancialDocument_ID = {itemId}
                 Catch ex As PelriVexException When TypeOf ex.Mark Is String
                     Select Case CStr(ex.Mark)
                         Case "FinancialAccounts"
-                            Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OneButton, Nothing, "")
+                            Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Case "DocumentDate"
-                            Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OneButton, Nothing, "")
+                            Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     End Select
                     ' After a marked server check failure or a data exception, the source document
                     ' is unlocked explicitly. The generic handler below only shows the message and
@@ -641,7 +641,7 @@ WHERE FinancialDocument_ID = {itemId}
                         End Using
                     End If
                 Catch ex As Exception
-                    Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OneButton, Nothing, "")
+                    Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 End Try
             End If
         End Sub
@@ -795,7 +795,7 @@ WHERE FinancialDocument_ID = {itemId}
             Catch ex As Exception
                 app.EndHourglass()
                 app.Portal.Trace.Log(ex, "Failed to copy a financial document", Nothing)
-                app.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OneButton, Nothing, "")
+                app.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Finally
                 app = Nothing
             End Try
@@ -805,7 +805,7 @@ WHERE FinancialDocument_ID = {itemId}
             Return Nothing
         End Function
 
-        <CallableAction(CallableActionMode.NoCheckBeforeSave)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub CopyAndEdit()
             Dim InProcessItem As BusinessItem = CopyItem({"", "", "", ""},
                                  {Constants.Finance.Objects.AccountingEntry.Guid, Constants.Finance.Objects.AccountingEntryVat.Guid, Constants.Finance.Objects.AccountingEntryRateDifference.Guid, Constants.Finance.Objects.AccountingEntryVatNotReclaimable.Guid},
@@ -853,7 +853,7 @@ WHERE FinancialDocument_ID = {itemId}
 
 
             Catch ex As Exception
-                Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OneButton, Nothing, "")
+                Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Finally
                 m_OnCopying = False
             End Try
@@ -891,10 +891,10 @@ WHERE FinancialDocument_ID = {itemId}
                 Catch ex As PelriVexException When TypeOf ex.Mark Is String
                     Select Case CStr(ex.Mark)
                         Case "FinancialAccounts"
-                            Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OneButton, Nothing, "")
+                            Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                             e.Handled = True
                         Case "DocumentDate"
-                            Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OneButton, Nothing, "")
+                            Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                             e.Handled = True
                     End Select
                 Catch ex As OblaTec.BW2Browser.BusinessObjects.BW2DataException
@@ -902,7 +902,7 @@ WHERE FinancialDocument_ID = {itemId}
                     OnDataException(ex, False)
                     e.Handled = True
                 Catch ex As Exception
-                    Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OneButton, Nothing, "")
+                    Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     e.Handled = True
                 Finally
                     Me.Silent = False
@@ -999,7 +999,7 @@ WHERE FinancialDocument_ID = {itemId}
                     ' transferred to VAT accounting.
                     If CBool(NewValue) AndAlso Me.ID <> 0 AndAlso Not Me.ReadOnly AndAlso Not m_OnCopying Then
                         If CInt(Portal.GetSQLValue("SELECT COUNT(*) FROM terpFinancialDocumentsItems WHERE FinancialDocumentItem_FinancialDocument_ID=" & Me.ID & " AND FinancialDocumentItem_FinancialTransfer_ID IS NOT NULL")) > 0 Then
-                            Me.MsgBox("ErrorVATAccounting", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OneButton, Nothing, "")
+                            Me.MsgBox("ErrorVATAccounting", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                             cancel = True
                         End If
                     End If
@@ -1021,7 +1021,7 @@ WHERE FinancialDocument_ID = {itemId}
                 dbs.AddMark("FinancialAccounts")
                 ' This query finds accounts with item security active that have no security
                 ' setting for the document's company.
-                dbs.AddCheck(CheckType.DatabaseContent, "SELECT FinancialDocumentItem_FinancialAccount_ID" & _
+                dbs.AddCheck(CheckType.Empty, "SELECT FinancialDocumentItem_FinancialAccount_ID" & _
                              " FROM terpFinancialDocumentsItems" & _
                              " INNER JOIN terpFinancialAccounts ON FinancialAccount_ID=FinancialDocumentItem_FinancialAccount_ID" & _
                              " WHERE (FinancialDocumentItem_FinancialDocument_ID=" & CStr(Me.ID) & ")" & _
@@ -1035,7 +1035,7 @@ WHERE FinancialDocument_ID = {itemId}
             ' check also uses as FinancialDocument_BOID of period documents.
             If Me.BusinessObject.GUID <> "e35e0fb9-e48e-459d-8bf9-e26080229e18" Then
                 dbs.AddMark("DocumentDate")
-                dbs.AddCheck(CheckType.DatabaseContent, Me.ReplaceSQL("[{SQLTemplate.FinancialDocuments.SelectOpeningDocumentsWithClosedPeriod(FDCompany=" & CLng(Me.Properties("FinancialDocument_Company_ID").Value) & ", FDDate=" & BusinessProperty.GetTimeStamp(DocumentDate, DateFormat.ShortDate) & ")}]", True, Nothing, False))
+                dbs.AddCheck(CheckType.Empty, Me.ReplaceSQL("[{SQLTemplate.FinancialDocuments.SelectOpeningDocumentsWithClosedPeriod(FDCompany=" & CLng(Me.Properties("FinancialDocument_Company_ID").Value) & ", FDDate=" & BusinessProperty.GetTimeStamp(DocumentDate, DateFormat.ShortDate) & ")}]", True, Nothing, False))
             End If
             dbs.AddMark("")
 

@@ -435,7 +435,7 @@ AND FinancialDocument_BOID <> {3}",
                                 Try
                                     rateCorrections = PromptForCurrencyRateCorrections(currencyIds, bCancel)
                                 Catch ex As Exception
-                                    MsgBox("Failed to prompt for currency exchange rates: " & ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OK, Nothing, "")
+                                    MsgBox("Failed to prompt for currency exchange rates: " & ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                                     bCancel = True
                                 End Try
                                 If bCancel Then
@@ -572,9 +572,9 @@ AND FinancialDocument_BOID <> {3}",
                 " AND FinancialDocument_Status_Dimension_ID = " & FinancialDocumentBase.FinancialDocumentStatus.ID.Released
             ' Check for Provisional Documents
             If CInt(Portal.GetSQLValue("SELECT COUNT(*) FROM terpFinancialDocuments WHERE " & WhereFound & " AND FinancialDocument_Provisional=1")) > 0 Then
-                MsgBox("ProvisionalDocumentsExisting", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                MsgBox("ProvisionalDocumentsExisting", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
             ElseIf CInt(Portal.GetSQLValue("SELECT COUNT(*) FROM terpFinancialDocuments WHERE " & WhereFound & " AND FinancialDocument_Transitory = 1 AND NOT EXISTS (SELECT 1 FROM terpFinancialDocuments t WHERE t.FinancialDocument_TransitoryReversing_FinancialDocument_ID = terpFinancialDocuments.FinancialDocument_ID)")) > 0 Then
-                MsgBox("TransitoryDocumentsWithoutReversingDocumentsExist", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                MsgBox("TransitoryDocumentsWithoutReversingDocumentsExist", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Else
                 Properties("FinancialDocument_AccountingPeriod_Status_Dimension_ID").ManagedValue = m_PeriodCompletedID
             End If

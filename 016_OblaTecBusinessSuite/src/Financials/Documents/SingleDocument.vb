@@ -101,7 +101,7 @@ Public Class SingleDocument
                 Dim text As String = Properties("FinancialDocument_Text").ValueAsString
                 ' Any missing value stops here with a message and nothing is stored.
                 If DebitID = 0 OrElse CreditID = 0 OrElse String.IsNullOrEmpty(text) Then
-                    Me.MsgBox("MissingFieldInformation", "Prime", MessageBoxStyle.OK, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+                    Me.MsgBox("MissingFieldInformation", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Else
                     Dim textFinDocService = Nortavex.ContainerFactory.GetItem(Of Nortavex.Business.Finance.IFinancialDocumentTextService)(Nothing)
                     ' Result waits for the save to finish before the message is chosen.
@@ -124,44 +124,44 @@ Public Class SingleDocument
         ' Created before any property is added, since the tax handlers call it.
         Me.taxcodeService = New SingleDocumentTaxcodeService(Portal)
 
-        With Properties.Add("Runtime_Debit_FinancialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Debit_FinancialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "87aeda5d-8bc8-4eeb-aa12-5c2e18f9ba2b"
             ' Accounts flagged as not for manual entries cannot be chosen on either side.
             .UserValidationRuleSQL = "(FinancialAccount_NotForManualEntries = 0)"
             .RequiresValue = True
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Credit_FinancialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Credit_FinancialAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "87aeda5d-8bc8-4eeb-aa12-5c2e18f9ba2b"
             .UserValidationRuleSQL = "(FinancialAccount_NotForManualEntries = 0)"
             .RequiresValue = True
             .MustNotSave = False
         End With
 
-        With Properties.Add("Runtime_AmountDisplay", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal)
+        With Properties.Add("Runtime_AmountDisplay", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
             .RequiresValue = True
             .MustNotSave = False
             ' The amount cannot be negative; the direction comes from the debit and credit
             ' accounts alone.
             .MinValue = "0"
         End With
-        With Properties.Add("Runtime_AmountDisplayCC", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal)
+        With Properties.Add("Runtime_AmountDisplayCC", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
             .RequiresValue = True
             .MustNotSave = False
         End With
-        Properties.Add("Runtime_AmountTax", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal)
-        Properties.Add("Runtime_AmountTaxCC", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal)
+        Properties.Add("Runtime_AmountTax", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
+        Properties.Add("Runtime_AmountTaxCC", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
 
-        With Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "f868ae80-3f70-408a-84ed-080733bd1af5"
             .RequiresValue = True
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Input_CurrencyRate", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal)
+        With Properties.Add("Runtime_Input_CurrencyRate", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
             .RequiresValue = True
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Taxcode_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Taxcode_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "ac3696fc-f1f5-42bd-b91e-e0aa828060be"
             .MustNotSave = False
             .UserValidationRuleSQL = "(Taxcode_CompanyRelationFilterActive=0 OR [{FinancialDocument_Company_ID}] IN (SELECT ItemSecuritySetting_Related_Item_ID FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_BOID = [{GetItemIDByGuid(cb143c50-ef3d-4b04-aafa-86d00e311519)}] AND ItemSecuritySetting_Item_ID=Taxcode_ID))"
@@ -169,57 +169,57 @@ Public Class SingleDocument
             ' from the start.
             .ReadOnly = Me.IsTransitory OrElse Me.IsTransitoryReversing
         End With
-        With Properties.Add("Runtime_Tax_AccountingSide_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Tax_AccountingSide_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "93e490a6-4d1e-4202-9377-247b9c1efaca"
             .MustNotSave = False
         End With
 
-        With Properties.Add("Runtime_Debit_CostUnit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Debit_CostUnit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "538dabd9-d0fb-4d49-89b1-f0b3a3fe3fae"
             .UserValidationRuleSQL = "[{SQLTemplate.CostUnit.UserValidationRuleInSingleDocument}]"
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Debit_BusinessUnit_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Debit_BusinessUnit_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "2d049165-e6de-4f51-8c24-a9b3d80b887d"
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Debit_ProfitCenter_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Debit_ProfitCenter_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "986a0bd4-0141-41b0-b0d7-321aecd96a3f"
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Debit_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Debit_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "37fb636f-8d25-44f6-ac07-ca80c335963e"
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Debit_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Debit_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e"
             .MustNotSave = False
         End With
 
-        With Properties.Add("Runtime_Credit_CostUnit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Credit_CostUnit_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "538dabd9-d0fb-4d49-89b1-f0b3a3fe3fae"
             .UserValidationRuleSQL = "[{SQLTemplate.CostUnit.UserValidationRuleInSingleDocument}]"
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Credit_BusinessUnit_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Credit_BusinessUnit_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "2d049165-e6de-4f51-8c24-a9b3d80b887d"
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Credit_ProfitCenter_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Credit_ProfitCenter_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "986a0bd4-0141-41b0-b0d7-321aecd96a3f"
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Credit_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Credit_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "37fb636f-8d25-44f6-ac07-ca80c335963e"
             .MustNotSave = False
         End With
-        With Properties.Add("Runtime_Credit_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+        With Properties.Add("Runtime_Credit_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             .BrowseGUID = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e"
             .MustNotSave = False
         End With
 
-        Properties.Add("Runtime_Debit_Balance", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal)
-        Properties.Add("Runtime_Credit_Balance", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal)
+        Properties.Add("Runtime_Debit_Balance", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
+        Properties.Add("Runtime_Credit_Balance", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal)
 
         With Properties.Item("FinancialDocument_Company_ID")
             ' Appended with AND, so a company must also pass the account, cost unit and tax code
@@ -308,7 +308,7 @@ Public Class SingleDocument
         ' Runtime_IsTransitory mirrors FinancialDocument_Transitory as a checkbox. Change
         ' notifications are off while it is seeded, so its handler does not write back into
         ' FinancialDocument_Transitory.
-        With Properties.Add("Runtime_IsTransitory", BusinessProperty.BusinessPropertyDataTypeEnum.Bool)
+        With Properties.Add("Runtime_IsTransitory", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
             Dim oldSuppressPropertyChanged As Boolean = Me.SuppressPropertyChanged
             Try
                 Me.SuppressPropertyChanged = True
@@ -821,7 +821,7 @@ Public Class SingleDocument
             dbs.AddMark("FinancialAccounts")
             ' Rejects the save if any entry uses an account with item security active that is not
             ' assigned to the document's company.
-            dbs.AddCheck(CheckType.DontAllow, "SELECT FinancialDocumentItem_FinancialAccount_ID FROM terpFinancialDocumentsItems INNER JOIN terpFinancialAccounts ON FinancialAccount_ID=FinancialDocumentItem_FinancialAccount_ID WHERE (FinancialDocumentItem_FinancialDocument_ID=" & ResolveID.GetResolverString(dbs, GUID) & ") AND (FinancialAccount_ItemSecurityActive=1 AND NOT EXISTS (SELECT * FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_BOID = " & CStr(Portal.GetItemIDbyGUID("cb143c50-ef3d-4b04-aafa-86d00e311519")) & " AND ItemSecuritySetting_Item_ID=FinancialAccount_ID AND ItemSecuritySetting_Related_Item_ID=" & CStr(CLng(Properties("FinancialDocument_Company_ID").Value)) & "))")
+            dbs.AddCheck(CheckType.Empty, "SELECT FinancialDocumentItem_FinancialAccount_ID FROM terpFinancialDocumentsItems INNER JOIN terpFinancialAccounts ON FinancialAccount_ID=FinancialDocumentItem_FinancialAccount_ID WHERE (FinancialDocumentItem_FinancialDocument_ID=" & ResolveID.GetResolverString(dbs, GUID) & ") AND (FinancialAccount_ItemSecurityActive=1 AND NOT EXISTS (SELECT * FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_BOID = " & CStr(Portal.GetItemIDbyGUID("cb143c50-ef3d-4b04-aafa-86d00e311519")) & " AND ItemSecuritySetting_Item_ID=FinancialAccount_ID AND ItemSecuritySetting_Related_Item_ID=" & CStr(CLng(Properties("FinancialDocument_Company_ID").Value)) & "))")
         Else
             ' Saved documents update their entries only while in process; otherwise the entries
             ' stay as they are.
@@ -846,7 +846,7 @@ Public Class SingleDocument
     Protected Overrides Sub OnPostServerEvent(se As BusinessItem.PostServerEventStructure, ByRef cancel As Boolean)
         MyBase.OnPostServerEvent(se, cancel)
 
-        If se.EventType = ServerEventEnum.PostCopyItem OrElse se.EventType = ServerEventEnum.PostCopyItemCheck Then
+        If se.EventType = ServerEventEnum.CreateEvent OrElse se.EventType = ServerEventEnum.UpdateEvent Then
             ' Copies pass the maintenance object and status to the server event.
             se.DataDictionary("FinancialDocument_MaintenanceObject_ID") = Me.Properties("FinancialDocument_MaintenanceObject_ID").ValueAsInt64.ToString
             se.DataDictionary("FinancialDocument_Status_Dimension_ID") = Me.Properties("FinancialDocument_Status_Dimension_ID").ValueAsInt64.ToString
@@ -998,11 +998,11 @@ Public Class SingleDocument
                 ' OnSaveInternal. A mark with a translation is shown as it is; any other is not
                 ' reported.
                 If String.CompareOrdinal(CStr(ex.Mark), "FinancialAccounts") = 0 Then
-                    Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+                    Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 ElseIf String.CompareOrdinal(CStr(ex.Mark), "DocumentDate") = 0 Then
-                    Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+                    Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 ElseIf Portal.Translation.ContainsTranslation(CStr(ex.Mark), Nothing) Then
-                    Me.MsgBox(CStr(ex.Mark), "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+                    Me.MsgBox(CStr(ex.Mark), "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 End If
                 Return
 
@@ -1053,7 +1053,7 @@ Public Class SingleDocument
                     ' executed.
                     sourceDocument = OpenItem(SourceID)
                 Catch sec As BW2SecurityException
-                    Me.MsgBox("ItemIsLocked", "BW2ItemLocked", MessageBoxStyle.OK, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+                    Me.MsgBox("ItemIsLocked", "BW2ItemLocked", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     Return
                 End Try
 
@@ -1073,9 +1073,9 @@ Public Class SingleDocument
         Catch ex As PelriVexException When TypeOf ex.Mark Is String
             Select Case CStr(ex.Mark)
                 Case "FinancialAccounts"
-                    Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+                    Me.MsgBox("ErrorFinancialAccount", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Case "DocumentDate"
-                    Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+                    Me.MsgBox("ErrorDocumentDate", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
             End Select
             Using dbs = Portal.CreateTransactionalDBScript
                 Dim FinancialEntries As String = "SELECT FinancialDocumentItem_ID FROM terpFinancialDocumentsItems WHERE FinancialDocumentItem_FinancialDocument_ID=" & CStr(ID)
@@ -1099,7 +1099,7 @@ Public Class SingleDocument
                 dbs.Execute()
             End Using
         Catch ex As Exception
-            Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.OK, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+            Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
         End Try
     End Sub
 
@@ -1142,12 +1142,12 @@ Public Class SingleDocument
     ''' Creates a reversing document for the current transitory one
     ''' The current transitory document can not be edited until the reversing document exists
     ''' </summary>
-    <CallableAction(CallableActionMode.Background)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub CreateTransitoryReversingFinancialDocument()
         Dim reversingPeriod As AccountingPeriod = m_CompanyAccountingPeriods.GetNexPeriodByDate(Me.DocumentDate)
         If reversingPeriod Is Nothing Then
             If Application.OnWinFormsUIThread Then
-                Me.MsgBox("NoNextAccountPeriodForTransitoryReversingDocument", "Prime", MessageBoxStyle.OK, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+                Me.MsgBox("NoNextAccountPeriodForTransitoryReversingDocument", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Return
             Else
                 Throw New BW2CancelledException("NoNextAccountPeriodForTransitoryReversingDocument", Nothing)
@@ -1161,7 +1161,7 @@ Public Class SingleDocument
         ' At most one reversing document per transitory document is allowed.
         If GetTransitoryReversingFinancialDocumentId(Me.ID) <> 0 Then
             If Application.OnWinFormsUIThread Then
-                Me.MsgBox("TransitoryReversingDocumentAlreadyExists", "Prime", MessageBoxStyle.OK, MessageBoxButtonStyle.Buttons1Default1, Nothing, "")
+                Me.MsgBox("TransitoryReversingDocumentAlreadyExists", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Return
             Else
                 Throw New BW2CancelledException("TransitoryReversingDocumentAlreadyExist", Nothing)
@@ -1193,7 +1193,7 @@ Public Class SingleDocument
             dbs.AddCommitAllTransactionsOnExecute()
             ' Raises PostCopyItemCheck for this transitory document inside a transaction that
             ' commits on Execute.
-            Portal.PostServerEvent(dbs, ServerEventEnum.PostCopyItemCheck, Me.ID, Me.BusinessObject.ID, Long.MaxValue, Long.MaxValue, "", String.Empty)
+            Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, Me.ID, Me.BusinessObject.ID, Long.MaxValue, Long.MaxValue, "", String.Empty)
             dbs.Execute()
         End Using
 

@@ -16,13 +16,13 @@ Public Class FinancialStatement
   Private Shared ts As New TraceSource("Business.Financials.Payments.ISO20022")
 #End Region
 
-  <CallableAction(CallableActionMode.SavedInstance)>
+  <CallableAction(CallableActionMode.SaveBeforeInvoke)>
   Public Sub RunWizard()
     If Host IsNot Nothing Then
       Dim IdToOpen As Long = Host.Control(TreeGridPositionsName).SelectedItemID
       ' A selected ID of 0 means nothing is selected, so nothing opens.
       If IdToOpen <> 0 Then
-        Dim p As FinancialStatementItem = CType(OpenItem(IdToOpen, BusinessItem.OpenStyle.ShowElseLink, Nothing), FinancialStatementItem)
+        Dim p As FinancialStatementItem = CType(OpenItem(IdToOpen, BusinessItem.OpenStyle.Normal, Nothing), FinancialStatementItem)
         Try
           p.RunWizard()
         Finally
@@ -32,7 +32,7 @@ Public Class FinancialStatement
     End If
   End Sub
 
-  <CallableAction(CallableActionMode.SavedInstance)>
+  <CallableAction(CallableActionMode.SaveBeforeInvoke)>
   Public Sub RefreshStatus()
     ' Links batch items, then updates item statuses, then updates the statement status last.
     With ContainerFactory.GetItem(Of Nortavex.Business.Finance.Processing.IFinancialStatementProcessor)(Nothing)

@@ -8,7 +8,7 @@ Imports Nortavex.BW2Client.Extensions
 Namespace Financials.FinancialStatements
 Public Class FinancialStatementItem
   Inherits BusinessSuiteBase
-  <CallableAction(CallableActionMode.SavedInstance)>
+  <CallableAction(CallableActionMode.SaveBeforeInvoke)>
   Public Sub DeleteAllItemRelations()
     ' Relation IDs are read into a list before any are deleted. Each relation is deleted through
     ' its own BOID.
@@ -28,7 +28,7 @@ WHERE FinancialStatementItemRelation_FinancialStatementItem_ID = " & ID).GetTabl
     ContainerFactory.GetItem(Of IFinancialStatementProcessor)(Nothing).UpdateFinancialStatementStatus(Parent.UniqueId)
   End Sub
 
-  <CallableAction(CallableActionMode.SavedInstance)>
+  <CallableAction(CallableActionMode.SaveBeforeInvoke)>
   Public Sub RunWizard()
     ' Only items with status 0 can start matching. For any other status the user gets a message
     ' and no wizard opens.
@@ -42,7 +42,7 @@ WHERE FinancialStatementItemRelation_FinancialStatementItem_ID = " & ID).GetTabl
     End If
   End Sub
 
-  <CallableAction(CallableActionMode.SavedInstance)>
+  <CallableAction(CallableActionMode.SaveBeforeInvoke)>
   Public Sub IgnoreTransaction()
     Dim Amount As Decimal = Properties("FinancialStatementItem_Amount").ValueAsDecimal
     ' Status is checked before amount, so a closed item gets the "already closed" error even when

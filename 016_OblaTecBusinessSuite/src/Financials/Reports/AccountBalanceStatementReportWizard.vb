@@ -10,7 +10,7 @@ Namespace Financials.Reports
         Protected Overrides Sub AddProperties()
             MyBase.AddProperties()
 
-            Dim prop As BusinessProperty = Me.Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongInteger, True)
+            Dim prop As BusinessProperty = Me.Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
             prop.BrowseGUID = "995837f1-b13f-4010-aef1-85d6b56b8797"
             prop.RequiresValue = True
         End Sub

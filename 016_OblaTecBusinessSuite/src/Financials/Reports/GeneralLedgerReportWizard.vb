@@ -23,7 +23,7 @@ Namespace Financials.Reports
 
 			Dim Prop As BusinessProperty
 
-			Prop = Me.Properties.Add("Runtime_Sorting", BusinessProperty.BusinessPropertyDataTypeEnum.EnumInt, True)
+			Prop = Me.Properties.Add("Runtime_Sorting", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 			Prop.RequiresValue = True
 
 			Dim Values As New OblaTec.BW2Browser.Tools.ListItems(True)

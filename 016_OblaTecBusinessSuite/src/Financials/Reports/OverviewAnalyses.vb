@@ -130,7 +130,7 @@ Namespace Financials.Reports
                                 ' left by an earlier report stays on this item until it is
                                 ' overwritten.
                                 If Not Me.Properties.Exists("Runtime_VATAccounting_ID") Then
-                                    Me.Properties.Add("Runtime_VATAccounting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongInteger, True)
+                                    Me.Properties.Add("Runtime_VATAccounting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                                 End If
 
                                 Me.Properties("Runtime_VATAccounting_ID").Value = CLng(Wizard.Properties("Runtime_VATAccounting_ID").Value)
@@ -161,7 +161,7 @@ Namespace Financials.Reports
                             If Wizard.ShowDialog = OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK Then
                                 FillProperties(Wizard)
                                 If Not Me.Properties.Exists("Runtime_Sorting") Then
-                                    Me.Properties.Add("Runtime_Sorting", BusinessProperty.BusinessPropertyDataTypeEnum.EnumInt, True)
+                                    Me.Properties.Add("Runtime_Sorting", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                                 End If
 
                                 ' Stored as the enum's integer, so ByDate gives 0 and ByNumber
@@ -180,7 +180,7 @@ Namespace Financials.Reports
                             If wizard.ShowDialog = OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK Then
                                 FillProperties(wizard)
                                 If Not Me.Properties.Exists("Runtime_Account_ID") Then
-                                    Me.Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongInteger, True)
+                                    Me.Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                                 End If
 
                                 ' An account ID of 0 means no account was chosen. The report is
@@ -204,10 +204,10 @@ Namespace Financials.Reports
                             If Wizard.ShowDialog = BW2DialogResult.OK Then
                                 FillProperties(Wizard)
                                 If Not Me.Properties.Exists("Runtime_TaxcodeChart_ID") Then
-                                    Me.Properties.Add("Runtime_TaxcodeChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongInteger, True)
+                                    Me.Properties.Add("Runtime_TaxcodeChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                                 End If
                                 If Not Me.Properties.Exists("Runtime_VATAccounting_ID") Then
-                                    Me.Properties.Add("Runtime_VATAccounting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongInteger, True)
+                                    Me.Properties.Add("Runtime_VATAccounting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                                 End If
 
                                 Me.Properties("Runtime_VATAccounting_ID").Value = CLng(Wizard.Properties("Runtime_VATAccounting_ID").Value)
@@ -253,12 +253,12 @@ Namespace Financials.Reports
         ''' </summary>
         Private Sub FillProperties(ByVal Wizard As WizardBase)
             If Not Me.Properties.Exists("Runtime_AdditionalTitle") Then
-                Me.Properties.Add("Runtime_AdditionalTitle", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+                Me.Properties.Add("Runtime_AdditionalTitle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
             End If
             Me.Properties("Runtime_AdditionalTitle").Value = CStr(Wizard.Properties("Runtime_AdditionalTitle").Value)
 
             If Not Me.Properties.Exists("Runtime_WithProvisionals") Then
-                Me.Properties.Add("Runtime_WithProvisionals", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+                Me.Properties.Add("Runtime_WithProvisionals", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
             End If
             ' Stored as the text ", 1" when provisionals are wanted and as an empty string
             ' otherwise, not as a Boolean. Whatever reads it receives that text.
@@ -269,36 +269,36 @@ Namespace Financials.Reports
             End If
 
             If Not Me.Properties.Exists("Runtime_WithSystemAccounts") Then
-                Me.Properties.Add("Runtime_WithSystemAccounts", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True)
+                Me.Properties.Add("Runtime_WithSystemAccounts", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
             End If
             Me.Properties("Runtime_WithSystemAccounts").Value = CBool(Wizard.Properties("Runtime_WithSystemAccounts").Value)
 
             If Not Me.Properties.Exists("Runtime_SuppressZero") Then
-                Me.Properties.Add("Runtime_SuppressZero", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+                Me.Properties.Add("Runtime_SuppressZero", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
             End If
             Me.Properties("Runtime_SuppressZero").Value = CBool(Wizard.Properties("Runtime_SuppressZero").Value)
 
             If Not Me.Properties.Exists("Runtime_Criterions") Then
-                Me.Properties.Add("Runtime_Criterions", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+                Me.Properties.Add("Runtime_Criterions", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
             End If
             Me.Properties("Runtime_Criterions").Value = CStr(Wizard.Properties("Runtime_Criterions").Value)
 
             If Wizard.UseAccountChart Then
                 If Not Me.Properties.Exists("Runtime_AccountChart_ID") Then
-                    Me.Properties.Add("Runtime_AccountChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongInteger, True)
+                    Me.Properties.Add("Runtime_AccountChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                 End If
                 Me.Properties("Runtime_AccountChart_ID").Value = CLng(Wizard.Properties("Runtime_AccountChart_ID").Value)
             End If
 
             If Wizard.UseDateFromTo Then
                 If Not Me.Properties.Exists("Runtime_Company_ID") Then
-                    Me.Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongInteger, True)
+                    Me.Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
                 End If
                 If Not Me.Properties.Exists("Runtime_DateFrom") Then
-                    Me.Properties.Add("Runtime_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True)
+                    Me.Properties.Add("Runtime_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True)
                 End If
                 If Not Me.Properties.Exists("Runtime_DateUntil") Then
-                    Me.Properties.Add("Runtime_DateUntil", BusinessProperty.BusinessPropertyDataTypeEnum.Date, True)
+                    Me.Properties.Add("Runtime_DateUntil", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True)
                 End If
                 ' The company ID is copied only with the date range, so wizards without
                 ' UseDateFromTo leave Runtime_Company_ID unchanged.
@@ -309,10 +309,10 @@ Namespace Financials.Reports
 
             If Wizard.UseIDFromTo Then
                 If Not Me.Properties.Exists("Runtime_AccountCodeFrom") Then
-                    Me.Properties.Add("Runtime_AccountCodeFrom", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+                    Me.Properties.Add("Runtime_AccountCodeFrom", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
                 End If
                 If Not Me.Properties.Exists("Runtime_AccountCodeUntil") Then
-                    Me.Properties.Add("Runtime_AccountCodeUntil", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+                    Me.Properties.Add("Runtime_AccountCodeUntil", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
                 End If
 
                 ' The account IDs are resolved to their short text through the cache, so the
@@ -323,7 +323,7 @@ Namespace Financials.Reports
 
             If Wizard.UseMultiCompany Then
                 If Not Me.Properties.Exists("Runtime_Companies") Then
-                    Me.Properties.Add("Runtime_Companies", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+                    Me.Properties.Add("Runtime_Companies", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
                 End If
 
                 ' Copied as-is, with no conversion, unlike the other values.
@@ -332,7 +332,7 @@ Namespace Financials.Reports
 
             If Wizard.UseSeparatePagesFlag Then
                 If Not Me.Properties.Exists("Runtime_OnSeparatePages") Then
-                    Me.Properties.Add("Runtime_OnSeparatePages", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True)
+                    Me.Properties.Add("Runtime_OnSeparatePages", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
                 End If
                 Me.Properties("Runtime_OnSeparatePages").Value = CBool(Wizard.Properties("Runtime_OnSeparatePages").Value)
             End If

@@ -33,17 +33,17 @@ Namespace Financials.Reports
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Properties.Add("Runtime_ReportGUID", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeText)
-            Properties.Add("Runtime_AdditionalTitle", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeText)
-            Properties.Add("Runtime_WithProvisionals", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBoolean)
-            Properties.Add("Runtime_WithSystemAccounts", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBoolean)
-            Properties.Add("Runtime_Criterions", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeText)
-            Properties.Add("Runtime_IsCriterionCostUnit", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBoolean)
-            Properties.Add("Runtime_IsCriterionBusinessUnit_Dimension", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBoolean)
-            Properties.Add("Runtime_IsCriterionProfitCenter_Dimension", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBoolean)
-            Properties.Add("Runtime_IsCriterionProject", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBoolean)
-            Properties.Add("Runtime_IsCriterionPersonnel", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBoolean)
-            Properties.Add("Runtime_SuppressZero", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBoolean)
+            Properties.Add("Runtime_ReportGUID", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("Runtime_AdditionalTitle", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("Runtime_WithProvisionals", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("Runtime_WithSystemAccounts", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("Runtime_Criterions", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("Runtime_IsCriterionCostUnit", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("Runtime_IsCriterionBusinessUnit_Dimension", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("Runtime_IsCriterionProfitCenter_Dimension", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("Runtime_IsCriterionProject", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("Runtime_IsCriterionPersonnel", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("Runtime_SuppressZero", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
 
         End Sub
 
@@ -272,7 +272,7 @@ Namespace Financials.Reports
                 Dim Prop As BusinessProperty
 
 
-                Prop = Properties.Add("Runtime_AccountChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBusinessItem)
+                Prop = Properties.Add("Runtime_AccountChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                 Prop.BrowseGUID = "c9484013-0d32-4ea6-a730-a93301723048"
                 ' The rule reads the current Runtime_Company_ID, which is why a company change
                 ' clears this property.
@@ -283,12 +283,12 @@ Namespace Financials.Reports
             End If
 
 
-            With Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBusinessItem)
+            With Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                 .BrowseGUID = "73282322-ad0b-4ad0-a08c-4af49deee133"
                 .UserValidationRuleSQL = "([{SQLTemplate.Company.WhereAllowROLE(ROLE=Financials)}])"
 
                 If UseMultiCompany Then
-                    Properties.Add("Runtime_Companies", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeText)
+                    Properties.Add("Runtime_Companies", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
                     ' With several companies, the selection lives in the TGCompanies grid, so the
                     ' single company ID is optional.
                     .RequiresValue = False
@@ -303,23 +303,23 @@ Namespace Financials.Reports
                 ' thirty-first of December. They apply only when no date has been saved.
                 m_DateFrom = New Date(Date.Now.Year, 1, 1)
                 m_DateUntil = New Date(Date.Now.Year, 12, 31)
-                With Properties.Add("Runtime_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeDate)
+                With Properties.Add("Runtime_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.tDate)
                     .RequiresValue = True
                     .MustNotSave = False
                 End With
-                With Properties.Add("Runtime_DateUntil", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeDate)
+                With Properties.Add("Runtime_DateUntil", BusinessProperty.BusinessPropertyDataTypeEnum.tDate)
                     .RequiresValue = True
                     .MustNotSave = False
                 End With
             End If
 
             If UseIDFromTo Then
-                With Properties.Add("Runtime_AccountIDFrom", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBusinessItem)
+                With Properties.Add("Runtime_AccountIDFrom", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                     .BrowseGUID = "87aeda5d-8bc8-4eeb-aa12-5c2e18f9ba2b"
                     .RequiresValue = True
                     .MustNotSave = False
                 End With
-                With Properties.Add("Runtime_AccountIDUntil", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBusinessItem)
+                With Properties.Add("Runtime_AccountIDUntil", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                     .BrowseGUID = "87aeda5d-8bc8-4eeb-aa12-5c2e18f9ba2b"
                     .RequiresValue = True
                     .MustNotSave = False
@@ -327,7 +327,7 @@ Namespace Financials.Reports
             End If
 
             If UseSeparatePagesFlag Then
-                Properties.Add("Runtime_OnSeparatePages", BusinessProperty.BusinessPropertyDataTypeEnum.DataTypeBoolean)
+                Properties.Add("Runtime_OnSeparatePages", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
             End If
         End Sub
 

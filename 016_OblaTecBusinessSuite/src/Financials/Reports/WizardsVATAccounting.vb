@@ -17,7 +17,7 @@ Namespace Financials.Reports
         Protected Overrides Sub AddProperties()
             MyBase.AddProperties()
             Dim p As BusinessProperty
-            p = Properties.Add("Runtime_VATAccounting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongData, True, PropertyInfo.ContentType.NoContentPossible, 0)
+            p = Properties.Add("Runtime_VATAccounting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
             p.BrowseGUID = "d5b8e2c5-bd4b-4551-9d70-15b9e986cb28"
             ' Browse offers only runs of the current company; the bracketed placeholder takes the
             ' value of Runtime_Company_ID.
@@ -70,7 +70,7 @@ Namespace Financials.Reports
         Protected Overrides Sub AddProperties()
             MyBase.AddProperties()
             Dim p As BusinessProperty
-            p = Properties.Add("Runtime_VATAccounting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongData, True, PropertyInfo.ContentType.NoContentPossible, 0)
+            p = Properties.Add("Runtime_VATAccounting_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
             p.BrowseGUID = "d5b8e2c5-bd4b-4551-9d70-15b9e986cb28"
             p.UserValidationRuleSQL = "FinancialTransfer_Company_ID=[{Runtime_Company_ID}]"
             p.RequiresValue = True
@@ -78,7 +78,7 @@ Namespace Financials.Reports
             ' The chart property is added only when not already present, so an existing definition
             ' keeps its settings.
             If Properties.Exists("Runtime_TaxcodeChart_ID") = False Then
-                Dim p2 As BusinessProperty = Properties.Add("Runtime_TaxcodeChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LongData, True, PropertyInfo.ContentType.NoContentPossible, 0)
+                Dim p2 As BusinessProperty = Properties.Add("Runtime_TaxcodeChart_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
                 p2.BrowseGUID = "4d471cd5-b9f0-47db-b534-22cd5226affb"
                 ' Charts with no company are offered to every company, alongside the current
                 ' company's own charts.

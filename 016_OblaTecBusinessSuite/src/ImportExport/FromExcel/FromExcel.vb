@@ -118,7 +118,7 @@ Namespace ImportExport.FromExcel
                         If ToBItem.Properties("AccountContact_Account_ID").ManagedValue <> AccountID Then
                             Dim msg As String = Me.m_BItem.GetCaptionByKey("AccountUpdateNotAllowed")
                             Dim ItemOldAccountNumber As String = String.Empty
-                            Dim ItemOldAccount As BusinessItem = Me.BusinessItem.OpenItem(CLng(ToBItem.Properties("AccountContact_Account_ID").Value), BusinessObjects.BusinessItem.OpenStyle.[ReadOnly], Nothing)
+                            Dim ItemOldAccount As BusinessItem = Me.BusinessItem.OpenItem(CLng(ToBItem.Properties("AccountContact_Account_ID").Value), BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 
                             If ItemOldAccount IsNot Nothing Then
                                 ItemOldAccountNumber = ItemOldAccount.Properties("Account_Number").Value

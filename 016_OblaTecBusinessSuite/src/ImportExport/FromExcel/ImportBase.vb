@@ -125,7 +125,7 @@ Namespace ImportExport.FromExcel
                 Msg = Replace(Msg, "[{UpdatedItems}]", CStr(m_UpdatedItems), 1, -1, CompareMethod.Text)
                 Msg = Replace(Msg, "[{IgnoredItems}]", CStr(m_IgnoredItems), 1, -1, CompareMethod.Text)
 
-                m_BItem.MsgBox(Msg, "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+                m_BItem.MsgBox(Msg, "Prime", BW2Browser.Forms.MessageBoxStyle.Information, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
             End If
         End Sub
 
@@ -147,7 +147,7 @@ Namespace ImportExport.FromExcel
 
                 If Cancel = False Then
                     Select Case Prop.DataType
-                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BitType
+                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean
                             If IsNumeric(Value) Then
                                 ToBItem.Properties.Item(Prop.Name).ManagedValue = CInt(Value) <> 0
                             Else
@@ -157,7 +157,7 @@ Namespace ImportExport.FromExcel
                                     ToBItem.Properties.Item(Prop.Name).ManagedValue = False
                                 End If
                             End If
-                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.DateTimeType
+                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate
                             If Value <> "" AndAlso Value <> "0" Then
                                 If IsNumeric(Value) Then
                                     ToBItem.Properties.Item(Prop.Name).ManagedValue = New Date(CLng(Value))
@@ -171,7 +171,7 @@ Namespace ImportExport.FromExcel
                                 End If
                             End If
 
-                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.ListType
+                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
                             If Value <> "" Then
                                 If Prop.BrowseGUID = "" Then
                                     ToBItem.Properties.Item(Prop.Name).ManagedValue = Value
@@ -196,22 +196,22 @@ Namespace ImportExport.FromExcel
                                 End If
                             End If
 
-                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.DecimalType
+                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal
                             If Value <> "" AndAlso Trim(Value) <> "" Then
                                 ToBItem.Properties.Item(Prop.Name).ManagedValue = CDec(Value)
                             Else
                                 ToBItem.Properties.Item(Prop.Name).ManagedValue = 0D
                             End If
 
-                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.LongType
+                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
                             If Value <> "" AndAlso Trim(Value) <> "" Then
                                 ToBItem.Properties.Item(Prop.Name).ManagedValue = CLng(Value)
                             Else
                                 ToBItem.Properties.Item(Prop.Name).ManagedValue = 0D
                             End If
 
-                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.StringType,
-                             BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.MemoType
+                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString,
+                             BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString
                             ToBItem.Properties.Item(Prop.Name).ManagedValue = Value
 
                         Case Else
@@ -274,7 +274,7 @@ Namespace ImportExport.FromExcel
                             End If
                         Else
                             If m_ImportOption = ImportOptionEnum.OverrideExistingData OrElse m_ImportOption = ImportOptionEnum.OverrideOnlyExistingData Then
-                                BItem = m_BItem.OpenItem(ID, BusinessObjects.BusinessItem.OpenStyle.ReadWrite, Nothing)
+                                BItem = m_BItem.OpenItem(ID, BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Nothing)
 
                                 m_UpdatedItems += 1
                             Else

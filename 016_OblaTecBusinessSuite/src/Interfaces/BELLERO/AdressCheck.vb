@@ -56,9 +56,9 @@ Public Class AdressCheck
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
 
-        Properties.Add("Runtime_AddressToImport", BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
-        Properties.Add("Runtime_Restriction", BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
-        Properties.Add("Runtime_Chosen_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+        Properties.Add("Runtime_AddressToImport", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+        Properties.Add("Runtime_Restriction", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+        Properties.Add("Runtime_Chosen_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 
     End Sub
 

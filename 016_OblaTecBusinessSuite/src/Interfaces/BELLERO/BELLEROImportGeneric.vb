@@ -69,7 +69,7 @@ Namespace Interfaces.BELLERO
                 If Cancel Then Return
 
                 Select Case Prop.DataType
-                    Case BusinessProperty.BusinessPropertyDataTypeEnum.Boolean
+                    Case BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean
                         'value de tipo numeric 0 = false  diferente de 0 = true
                         If IsNumeric(Value) Then
                             ' CInt rounds, so "0.4" gives False and "1.5" gives True. "0.5" rounds
@@ -87,7 +87,7 @@ Namespace Interfaces.BELLERO
                             ' False.
                             Prop.ManagedValue = False
                         End If
-                    Case BusinessProperty.BusinessPropertyDataTypeEnum.DateTime
+                    Case BusinessProperty.BusinessPropertyDataTypeEnum.tDate
                         ' VB treats Nothing as equal to "", so Nothing, "" and "0" all leave the
                         ' property unchanged.
                         If Value = "" OrElse Value = "0" Then
@@ -106,11 +106,11 @@ Namespace Interfaces.BELLERO
                         ElseIf Value.IndexOf(".") > 0 Then
                             Prop.ManagedValue = DateTime.ParseExact(Value, "dd.MM.yyyy", CultureInfo.InvariantCulture)
                         End If
-                    Case BusinessProperty.BusinessPropertyDataTypeEnum.Resource
+                    Case BusinessProperty.BusinessPropertyDataTypeEnum.tID
                         Prop.ManagedValue = Value
-                    Case BusinessProperty.BusinessPropertyDataTypeEnum.Money, BusinessProperty.BusinessPropertyDataTypeEnum.Numeric
+                    Case BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
                         Prop.ManagedValue = Value
-                    Case BusinessProperty.BusinessPropertyDataTypeEnum.String, BusinessProperty.BusinessPropertyDataTypeEnum.MultilangString
+                    Case BusinessProperty.BusinessPropertyDataTypeEnum.tString, BusinessProperty.BusinessPropertyDataTypeEnum.tString
                         Prop.ManagedValue = Value
                     Case Else
                         Dim ExcelErrorDatatypeNotSupported As String = Prop.BusinessItem.GetCaptionByKey("ExcelErrorDatatypeNotSupported")

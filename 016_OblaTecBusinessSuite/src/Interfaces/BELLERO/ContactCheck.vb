@@ -56,9 +56,9 @@ Public Class ContactCheck
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
 
-        Properties.Add("Runtime_ContactToImport", BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
-        Properties.Add("Runtime_Restriction", BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
-        Properties.Add("Runtime_Chosen_AccountContact_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+        Properties.Add("Runtime_ContactToImport", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+        Properties.Add("Runtime_Restriction", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+        Properties.Add("Runtime_Chosen_AccountContact_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 
     End Sub
 

@@ -25,7 +25,7 @@ Namespace Interfaces.BELLERO
 
 			' German checklist shown to users. It lists manual preparation the import expects:
 			' registry setting, standard values, custom dimensions and layout fields.
-			Properties.Add("Runtime_InfoText", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True).ManagedValue =
+			Properties.Add("Runtime_InfoText", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True).ManagedValue =
 				"Einstellungen vor Import:" & vbCrLf & vbCrLf &
 				"- Registry setzen 'RTF für Bemerkungen'" & vbCrLf & vbCrLf &
 				"- Standard-Werte setzen " & vbCrLf &
@@ -43,7 +43,7 @@ Namespace Interfaces.BELLERO
 
 			' Holds only the folder of the chosen file. It is kept across sessions under the user
 			' setting "BELLEROMigration_FolderPath".
-			Properties.Add("Runtime_FolderPath", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
+			Properties.Add("Runtime_FolderPath", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
 			' Must run before any click handling, because the browse handler writes
 			' DEFAULT_DATABASEPATH, which exists only after AddProperty.
@@ -93,7 +93,7 @@ Namespace Interfaces.BELLERO
 		''' With the optional arguments omitted, the property is a String with no BrowseGUID and is
 		''' editable.
 		''' </summary>
-		Private Sub AddProperty(ByVal PropName As String, ByVal Value As Object, Optional ByVal DataType As BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum = BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, Optional ByVal BrowseGUID As String = "", Optional ByVal IsReadOnly As Boolean = False)
+		Private Sub AddProperty(ByVal PropName As String, ByVal Value As Object, Optional ByVal DataType As BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum = BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, Optional ByVal BrowseGUID As String = "", Optional ByVal IsReadOnly As Boolean = False)
 			Dim prop As BusinessObjects.BusinessProperty = Properties.Add(PropName, DataType, True)
 			prop.BrowseGUID = BrowseGUID
 			prop.ManagedValue = Value
@@ -103,13 +103,13 @@ Namespace Interfaces.BELLERO
 		Private Sub InitConfiguration()
 			' These fixed language and icon entries are read-only, and ResetConfiguration does not
 			' copy them back.
-			AddProperty("DEFAULT_USERLANGUAGECODE_GUID", "431b21c4-54d1-4269-9a28-f3df54dfdbda", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "c52769b9-9271-41ca-b004-91271dd505c3", True)
+			AddProperty("DEFAULT_USERLANGUAGECODE_GUID", "431b21c4-54d1-4269-9a28-f3df54dfdbda", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "c52769b9-9271-41ca-b004-91271dd505c3", True)
 			' The five icon entries pass the same BrowseGUID, so they share one lookup.
-			AddProperty("DEFAULT_INCOMINGAPPOINTMENT_ICON_GUID", "", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
-			AddProperty("DEFAULT_OUTGOINGPHONE_ICON_GUID", "d45912fe-a592-4614-8d9a-287ec4bb4f9a", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
-			AddProperty("DEFAULT_INCOMINGPHONE_ICON_GUID", "870d4e5b-22a4-4468-882b-060e7bf7d28a", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
-			AddProperty("DEFAULT_INCOMINGEMAIL_ICON_GUID", "e47fd727-44db-4a67-8178-af44fc32c7f3", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
-			AddProperty("DEFAULT_SENDEDEMAIL_ICON_GUID", "", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
+			AddProperty("DEFAULT_INCOMINGAPPOINTMENT_ICON_GUID", "", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
+			AddProperty("DEFAULT_OUTGOINGPHONE_ICON_GUID", "d45912fe-a592-4614-8d9a-287ec4bb4f9a", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
+			AddProperty("DEFAULT_INCOMINGPHONE_ICON_GUID", "870d4e5b-22a4-4468-882b-060e7bf7d28a", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
+			AddProperty("DEFAULT_INCOMINGEMAIL_ICON_GUID", "e47fd727-44db-4a67-8178-af44fc32c7f3", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
+			AddProperty("DEFAULT_SENDEDEMAIL_ICON_GUID", "", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "531eb0ba-31bc-4f0b-9251-d139b34b23fa", True)
 
 			' Single-letter codes are read-only Strings. The skipped arguments keep the String
 			' type and the empty BrowseGUID.
@@ -123,18 +123,18 @@ Namespace Interfaces.BELLERO
 			' lines.
 			AddProperty("DEFAULT_DATABASEPATH", Configuration.DEFAULT_DATABASEPATH)
 			' The integer is passed as text. ResetConfiguration converts it back with CInt.
-			AddProperty("DEFAULT_ITEMCOUNTBEFOREEXECUTION", CStr(Configuration.DEFAULT_ITEMCOUNTBEFOREEXECUTION), BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer)
+			AddProperty("DEFAULT_ITEMCOUNTBEFOREEXECUTION", CStr(Configuration.DEFAULT_ITEMCOUNTBEFOREEXECUTION), BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
 			AddProperty("DEFAULT_LANGUAGE_CODE", Configuration.DEFAULT_LANGUAGE_CODE)
-			AddProperty("DEFAULT_CURRENCY_GUID", Configuration.DEFAULT_CURRENCY_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "f868ae80-3f70-408a-84ed-080733bd1af5")
-			AddProperty("DEFAULT_TAXCODE_GUID", Configuration.DEFAULT_TAXCODE_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "ac3696fc-f1f5-42bd-b91e-e0aa828060be")
-			AddProperty("DEFAULT_UNIT_GUID", Configuration.DEFAULT_UNIT_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "21a18e26-5020-42ca-87f4-077388c1c702")
-			AddProperty("DEFAULT_ITEMCREATEDFLAG_GUID", Configuration.DEFAULT_ITEMCREATEDFLAG_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "9b69d85e-2c93-4d7c-896b-155cb3eeb9a8")
+			AddProperty("DEFAULT_CURRENCY_GUID", Configuration.DEFAULT_CURRENCY_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "f868ae80-3f70-408a-84ed-080733bd1af5")
+			AddProperty("DEFAULT_TAXCODE_GUID", Configuration.DEFAULT_TAXCODE_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "ac3696fc-f1f5-42bd-b91e-e0aa828060be")
+			AddProperty("DEFAULT_UNIT_GUID", Configuration.DEFAULT_UNIT_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "21a18e26-5020-42ca-87f4-077388c1c702")
+			AddProperty("DEFAULT_ITEMCREATEDFLAG_GUID", Configuration.DEFAULT_ITEMCREATEDFLAG_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "9b69d85e-2c93-4d7c-896b-155cb3eeb9a8")
 			' Uses the same BrowseGUID as DEFAULT_ITEMCREATEDFLAG_GUID, so both flags pick from
 			' one lookup.
-			AddProperty("DEFAULT_ADDITIONALITEMCREATEDFLAG_GUID", Configuration.DEFAULT_ADDITIONALITEMCREATEDFLAG_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Guid, "9b69d85e-2c93-4d7c-896b-155cb3eeb9a8")
+			AddProperty("DEFAULT_ADDITIONALITEMCREATEDFLAG_GUID", Configuration.DEFAULT_ADDITIONALITEMCREATEDFLAG_GUID, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, "9b69d85e-2c93-4d7c-896b-155cb3eeb9a8")
 			' The Boolean is stored as its text "True" or "False", which CBool parses back in
 			' ResetConfiguration.
-			AddProperty("DEFAULT_FILLACCOUNTSTATEINDIMENSION", Configuration.DEFAULT_FILLACCOUNTSTATEINDIMENSION.ToString, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean)
+			AddProperty("DEFAULT_FILLACCOUNTSTATEINDIMENSION", Configuration.DEFAULT_FILLACCOUNTSTATEINDIMENSION.ToString, BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
 			AddProperty("DEFAULT_ACCOUNTRELATIONTYPE_COMPETITOR_CODE", Configuration.DEFAULT_ACCOUNTRELATIONTYPE_COMPETITOR_CODE)
 			AddProperty("DEFAULT_ACCOUNTRELATIONTYPE_PERSONNEL_CODE", Configuration.DEFAULT_ACCOUNTRELATIONTYPE_PERSONNEL_CODE)
 			AddProperty("DEFAULT_ACCOUNTRELATIONTYPE_HIERARCHY_CODE", Configuration.DEFAULT_ACCOUNTRELATIONTYPE_HIERARCHY_CODE)

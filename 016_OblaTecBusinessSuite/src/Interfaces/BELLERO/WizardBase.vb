@@ -132,12 +132,12 @@ Namespace Interfaces.BELLERO
 
       Dim BMProp As BusinessProperty
 
-      BMProp = Properties.Add("Runtime_FilePath", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+      BMProp = Properties.Add("Runtime_FilePath", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
       BMProp.RequiresValue = True
 
-      BMProp = Properties.Add("Runtime_FolderPath", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+      BMProp = Properties.Add("Runtime_FolderPath", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
-      BMProp = Properties.Add("Runtime_FormatList", BusinessProperty.BusinessPropertyDataTypeEnum.List, True)
+      BMProp = Properties.Add("Runtime_FormatList", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
       BMProp.RequiresValue = True
 
       Dim ListItems As New ListItems
@@ -153,49 +153,49 @@ Namespace Interfaces.BELLERO
 
       BMProp.ListStrict = True
 
-      BMProp = Properties.Add("Runtime_Builder_Group1_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Builder_Group1_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b"
       ' Group fields accept only entries that pass this restriction. The same restriction applies
       ' to builder, planer and engineer.
       BMProp.UserValidationRuleSQL = GetIdentifierSqlWhere("bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b", New String() {"995837f1-b13f-4010-aef1-85d6b56b8797"})
 
-      BMProp = Properties.Add("Runtime_Builder_Group2_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Builder_Group2_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b"
       BMProp.UserValidationRuleSQL = GetIdentifierSqlWhere("bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b", New String() {"995837f1-b13f-4010-aef1-85d6b56b8797"})
 
-      BMProp = Properties.Add("Runtime_Builder_ProjectAccontType_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Builder_ProjectAccontType_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "c60a3a5a-3e58-4abc-95ab-9f22fe8b8faf"
 
-      BMProp = Properties.Add("Runtime_Planer_Group1_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Planer_Group1_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b"
       BMProp.UserValidationRuleSQL = GetIdentifierSqlWhere("bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b", New String() {"995837f1-b13f-4010-aef1-85d6b56b8797"})
 
-      BMProp = Properties.Add("Runtime_Planer_Group2_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Planer_Group2_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b"
       BMProp.UserValidationRuleSQL = GetIdentifierSqlWhere("bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b", New String() {"995837f1-b13f-4010-aef1-85d6b56b8797"})
 
-      BMProp = Properties.Add("Runtime_Planer_ProjectAccontType_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Planer_ProjectAccontType_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "c60a3a5a-3e58-4abc-95ab-9f22fe8b8faf"
 
-      BMProp = Properties.Add("Runtime_Engineer_Group1_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Engineer_Group1_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b"
       BMProp.UserValidationRuleSQL = GetIdentifierSqlWhere("bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b", New String() {"995837f1-b13f-4010-aef1-85d6b56b8797"})
 
-      BMProp = Properties.Add("Runtime_Engineer_Group2_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Engineer_Group2_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b"
       BMProp.UserValidationRuleSQL = GetIdentifierSqlWhere("bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b", New String() {"995837f1-b13f-4010-aef1-85d6b56b8797"})
 
-      BMProp = Properties.Add("Runtime_Engineer_ProjectAccontType_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Engineer_ProjectAccontType_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "c60a3a5a-3e58-4abc-95ab-9f22fe8b8faf"
 
-      BMProp = Properties.Add("Runtime_Default_FirstContact_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Default_FirstContact_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.BrowseGUID = "12187e99-1500-47f0-a7b2-82b425bcb075"
 
-      BMProp = Properties.Add("Runtime_Default_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True)
+      BMProp = Properties.Add("Runtime_Default_Personnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
       BMProp.RequiresValue = True
       BMProp.BrowseGUID = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e"
 
-      BMProp = Properties.Add("Runtime_PersonnelToPostalCode", BusinessProperty.BusinessPropertyDataTypeEnum.List, True)
+      BMProp = Properties.Add("Runtime_PersonnelToPostalCode", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
       BMProp.RequiresValue = True
 
       ListItems = New ListItems()
@@ -210,11 +210,11 @@ Namespace Interfaces.BELLERO
 
       BMProp.ListStrict = True
 
-      BMProp = Properties.Add("Runtime_AddressCheck", BusinessProperty.BusinessPropertyDataTypeEnum.YesNo, True)
-      BMProp = Properties.Add("Runtime_ContactCheck", BusinessProperty.BusinessPropertyDataTypeEnum.YesNo, True)
+      BMProp = Properties.Add("Runtime_AddressCheck", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
+      BMProp = Properties.Add("Runtime_ContactCheck", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
 
 
-      BMProp = Properties.Add("Runtime_NotOverwriteAddresses", BusinessProperty.BusinessPropertyDataTypeEnum.YesNo, True)
+      BMProp = Properties.Add("Runtime_NotOverwriteAddresses", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
 
 
     End Sub

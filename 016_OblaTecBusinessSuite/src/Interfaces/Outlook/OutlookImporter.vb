@@ -55,7 +55,7 @@ Namespace Interfaces.Outlook
             Return id
         End Function
 
-        <CallableAction(CallableActionMode.OnDemand)> _
+        <CallableAction(CallableActionMode.None)> _
         Public Sub ImportInbox()
             Me.m_stop = False
             If Visible Then
@@ -506,7 +506,7 @@ se:
             If Me.m_running Then cancel = True
         End Sub
         Protected Overrides Sub OnCreate()
-            Me.Properties.Add("Runtime_ImportInboxCompleted", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, True, Nothing, 0)
+            Me.Properties.Add("Runtime_ImportInboxCompleted", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Nothing, 0)
         End Sub
 
         Private Sub CreatePrivateIdentifier(DBS As OblaTec.BW2Browser.Database.DBScript, BItem As OblaTec.BW2Browser.BusinessObjects.BusinessItem, FolderID As Int64)

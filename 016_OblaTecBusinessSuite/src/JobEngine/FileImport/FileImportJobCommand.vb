@@ -44,13 +44,13 @@ Namespace JobEngine.FileImport
 
             If sourceDirectory = "" Then
                 LogJobMessage("Please specify the directory where the import-files are located.", 0, 0, 0, m_MappingObjectName, JobNotificationIcon.ID.Error)
-                Status = JobCommandBase.ResultCode.ERROR
+                Status = JobCommandBase.ResultCode.Failed
                 Exit Sub
             End If
 
             If Not Directory.Exists(sourceDirectory) Then
                 LogJobMessage("The specified directory '" & sourceDirectory & "' doesn't exist.", 0, 0, 0, m_MappingObjectName, JobNotificationIcon.ID.Error)
-                Status = JobCommandBase.ResultCode.ERROR
+                Status = JobCommandBase.ResultCode.Failed
                 Exit Sub
             End If
 
@@ -192,13 +192,13 @@ MoveToNextRelationsFile:
 
             If sourceDirectory = "" Then
                 LogJobMessage("Please specify the directory where the import-files are located.", 0, 0, 0, m_MappingObjectName, JobNotificationIcon.ID.Error)
-                Status = JobCommandBase.ResultCode.ERROR
+                Status = JobCommandBase.ResultCode.Failed
                 Exit Sub
             End If
 
             If Not Directory.Exists(sourceDirectory) Then
                 LogJobMessage("The specified directory '" & sourceDirectory & "' doesn't exist.", 0, 0, 0, m_MappingObjectName, JobNotificationIcon.ID.Error)
-                Status = JobCommandBase.ResultCode.ERROR
+                Status = JobCommandBase.ResultCode.Failed
                 Exit Sub
             End If
 
@@ -349,10 +349,10 @@ MoveToNextContractsFile:
         ''' </summary>
         Protected Overridable Function IsProcessInterrupted() As Boolean
             If ServiceStopping Then
-                Status = JobCommandBase.ResultCode.ERROR
+                Status = JobCommandBase.ResultCode.Failed
                 Return True
             Else
-                If Status = JobCommandBase.ResultCode.OK Then
+                If Status = JobCommandBase.ResultCode.Completed Then
                     Return False
                 Else
                     Return True

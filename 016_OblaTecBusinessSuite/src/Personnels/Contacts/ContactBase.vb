@@ -24,16 +24,16 @@ Public Class ContactBase
 
         If (sharedactions.MenuItem.KeyExists("propertychange")) Then
             Dim prt As BW2Browser.Tools.MenuItem = sharedactions.MenuItem("propertychange")
-            Dim props() As BW2Browser.Tools.PropertyChangeActionInfo = {New BW2Browser.Tools.PropertyChangeActionInfo("PersonnelContact_Active", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.AdditionalOnly, False), _
+            Dim props() As BW2Browser.Tools.PropertyChangeActionInfo = {New BW2Browser.Tools.PropertyChangeActionInfo("PersonnelContact_Active", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False), _
                                                                         New BW2Browser.Tools.PropertyChangeActionInfo, _
-                                                                        New BW2Browser.Tools.PropertyChangeActionInfo("PersonnelContact_Priority_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.PreviousOnly, False), _
-                                                                        New BW2Browser.Tools.PropertyChangeActionInfo("PersonnelContact_Flag_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.PreviousOnly, False)}
+                                                                        New BW2Browser.Tools.PropertyChangeActionInfo("PersonnelContact_Priority_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False), _
+                                                                        New BW2Browser.Tools.PropertyChangeActionInfo("PersonnelContact_Flag_Dimension_ID", BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False)}
             sharedactions.AddPropertyChangeActions(prt, ItemID, boi, props)
         End If
 
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.NotCallable)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub ConvertToAppropriateAccountTypes()
 
         ' In a multi-action, only the first item asks. No cancels the remaining items through
@@ -66,7 +66,7 @@ Public Class ContactBase
 
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.NotCallable)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub ConvertToAccount()
 
         If (ActionCallerInfo.IsFirst AndAlso m_AskToConvert AndAlso MsgBox("ReallyConvertToAccounts", "Prime", BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.YesNo, Nothing, "") = BW2Browser.Forms.MessageBoxButton.No) Then
@@ -90,7 +90,7 @@ Public Class ContactBase
 
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.NotCallable)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub ConvertToPrivateAccount()
 
         If (ActionCallerInfo.IsFirst AndAlso m_AskToConvert AndAlso MsgBox("ReallyConvertToPrivateAccounts", "Prime", BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.YesNo, Nothing, "") = BW2Browser.Forms.MessageBoxButton.No) Then
@@ -111,7 +111,7 @@ Public Class ContactBase
 
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.NotCallable)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub ConvertToAccountContact()
 
         If (ActionCallerInfo.IsFirst AndAlso m_AskToConvert AndAlso MsgBox("ReallyConvertToAccountContacts", "Prime", BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.YesNo, Nothing, "") = BW2Browser.Forms.MessageBoxButton.No) Then
@@ -174,7 +174,7 @@ Public Class ContactBase
 
     End Sub
 
-    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.NotCallable)>
+    <BW2Browser.BusinessObjects.CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub ConvertToContactChooseCompany()
 
         Dim AccountID As Long = 0
@@ -182,11 +182,11 @@ Public Class ContactBase
         ' In a multi-action, only the first item shows the browse dialog. The choice is stored in
         ' CustomData and marked with Reserved1, so later items reuse it without asking. Cancel or
         ' no selection cancels the whole run.
-        If (ActionCallerInfo.MultiActionAnswer <> BW2Browser.Forms.MessageBoxButton.Reserved1) Then
+        If (ActionCallerInfo.MultiActionAnswer <> BW2Browser.Forms.MessageBoxButton.Cancel) Then
             AccountID = Browse("ac83260e-4585-4df0-bc37-8c90649a4e27", 0, "", "", BtnReply)
             If (BtnReply = BW2Browser.Forms.MessageBoxButton.Ok AndAlso AccountID <> 0) Then
                 ActionCallerInfo.CustomData("Account_ID") = AccountID
-                ActionCallerInfo.MultiActionAnswer = BW2Browser.Forms.MessageBoxButton.Reserved1
+                ActionCallerInfo.MultiActionAnswer = BW2Browser.Forms.MessageBoxButton.Cancel
             Else
                 ActionCallerInfo.MultiActionAnswer = BW2Browser.Forms.MessageBoxButton.Cancel
                 Return
@@ -195,7 +195,7 @@ Public Class ContactBase
             AccountID = CLng(ActionCallerInfo.CustomData("Account_ID"))
         End If
 
-        If (ActionCallerInfo.MultiActionAnswer <> BW2Browser.Forms.MessageBoxButton.Reserved1) Then
+        If (ActionCallerInfo.MultiActionAnswer <> BW2Browser.Forms.MessageBoxButton.Cancel) Then
             Return
         End If
 
@@ -424,7 +424,7 @@ Public Class ContactBase
         End If
 
         For i As Integer = 0 To tblActivities.RowCount - 1
-            Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.ItemDeleted, CLng(tblActivities.GetValue(i, 0)), CLng(tblActivities.GetValue(i, 1)), Portal.User.ID, Long.MaxValue, "", "")
+            Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.DeleteEvent, CLng(tblActivities.GetValue(i, 0)), CLng(tblActivities.GetValue(i, 1)), Portal.User.ID, Long.MaxValue, "", "")
         Next
         ' A link whose document is already linked to the target is deleted outright. The UPDATE
         ' queued earlier by UpdateItemID moves the remaining links, so each document ends up
@@ -433,7 +433,7 @@ Public Class ContactBase
             If Not tblLinks2 Is Nothing AndAlso tblLinks2.GetRowIndex(CLng(tblLinks.GetValue(i, 2)), 2) >= 0 Then
                 dbs.AddDeleteItemUnchecked(CLng(tblLinks.GetValue(i, 0)), CLng(tblLinks.GetValue(i, 1)))
             Else
-                Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.ItemDeleted, CLng(tblLinks.GetValue(i, 0)), CLng(tblLinks.GetValue(i, 1)), Portal.User.ID, Long.MaxValue, "", "")
+                Portal.PostServerEvent(dbs, BW2Global.ServerEventEnum.DeleteEvent, CLng(tblLinks.GetValue(i, 0)), CLng(tblLinks.GetValue(i, 1)), Portal.User.ID, Long.MaxValue, "", "")
             End If
         Next
         ' The mapping also takes the BOID of the target item, looked up when the script runs.

@@ -77,10 +77,10 @@ Namespace Projects.Tasks
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 
-			Properties.Add("Runtime_BudgetHours", BusinessProperty.BusinessPropertyDataTypeEnum.Decim, True, PropertyInfo.ContentType.None, 0)
-			Properties.Add("Runtime_ServiceHours", BusinessProperty.BusinessPropertyDataTypeEnum.Decim, True, PropertyInfo.ContentType.None, 0)
-			Properties.Add("Runtime_ServiceAccountedHours", BusinessProperty.BusinessPropertyDataTypeEnum.Decim, True, PropertyInfo.ContentType.None, 0)
-			Properties.Add("Runtime_ServiceClearableHours", BusinessProperty.BusinessPropertyDataTypeEnum.Decim, True, PropertyInfo.ContentType.None, 0)
+			Properties.Add("Runtime_BudgetHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Runtime_ServiceHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Runtime_ServiceAccountedHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Runtime_ServiceClearableHours", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
 
 			' Only project managers may edit the task.
 			SetReadOnly()
@@ -112,7 +112,7 @@ Namespace Projects.Tasks
 						' When the item is not visible the change is still refused, just without a
 						' message.
 						If cancel AndAlso Visible Then
-							MsgBox("ProjectTaskMilestoneRestrictions", "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Exclamation, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+							MsgBox("ProjectTaskMilestoneRestrictions", "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Exclamation, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
 						End If
 					End If
 				Case "ProjectTask_EndDate"
@@ -456,18 +456,18 @@ Namespace Projects.Tasks
 				 {
 						 New PropertyChangeActionInfo(
 						  "ProjectTask_Status_Dimension_ID",
-						  PropertyChangeActionInfo.ExpansionMode.Restrict,
+						  PropertyChangeActionInfo.ExpansionMode.None,
 						  False
 						 ),
 						 New PropertyChangeActionInfo,
 						 New PropertyChangeActionInfo(
 						  "ProjectTask_Priority_Dimension_ID",
-						  PropertyChangeActionInfo.ExpansionMode.Allow,
+						  PropertyChangeActionInfo.ExpansionMode.None,
 						  False
 						 ),
 						 New PropertyChangeActionInfo(
 						  "ProjectTask_Flag_Dimension_ID",
-						  PropertyChangeActionInfo.ExpansionMode.Allow,
+						  PropertyChangeActionInfo.ExpansionMode.None,
 						  False
 						 )
 						}
@@ -510,8 +510,8 @@ Namespace Projects.Tasks
 				If [ReadOnly] OrElse Not CBool(Properties("ProjectManagement_IsManager").Value) Then
 					' Non-managers and read-only items get these containers as read-only, but
 					' containers already invisible stay invisible.
-					If CByte(e.Argument("ProtectionLevel")) <> RoleProtector.ProtectionLevel.Invisible Then
-						e.Argument("ProtectionLevel") = RoleProtector.ProtectionLevel.READONLY
+					If CByte(e.Argument("ProtectionLevel")) <> RoleProtector.ProtectionLevel.FullProtection Then
+						e.Argument("ProtectionLevel") = RoleProtector.ProtectionLevel.Read
 					End If
 				End If
 			End If

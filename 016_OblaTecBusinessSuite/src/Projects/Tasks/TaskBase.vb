@@ -39,8 +39,8 @@ Public Class TaskBase
 	Protected Overrides Sub OnCreate()
 		' Both rights flags are internal-use-only, so they never reach a form. They are set from
 		' Booleans below.
-		Properties.Add("ProjectManagement_IsMember", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.InternalUseOnly, 0)
-		Properties.Add("ProjectManagement_IsManager", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.InternalUseOnly, 0)
+		Properties.Add("ProjectManagement_IsMember", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+		Properties.Add("ProjectManagement_IsManager", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
 		' A new task starts with full rights so its creator can edit it. A parent that carries the
 		' flags overrides this further down.
@@ -160,7 +160,7 @@ Public Class TaskBase
 				Dim Field As String = t.Columns(i).Name
 
 				If Not Properties.Exists(Field) Then
-					Properties.Add(Field, BusinessProperties.GetPropertyDatatype(t.Columns(i).DataType), True, PropertyInfo.ContentType.InternalUseOnly, 0)
+					Properties.Add(Field, BusinessProperties.GetPropertyDatatype(t.Columns(i).DataType), True, PropertyInfo.ContentType.ctNormal, 0)
 				End If
 
 				Properties(Field).ManagedValue = t.GetValue(0, i)

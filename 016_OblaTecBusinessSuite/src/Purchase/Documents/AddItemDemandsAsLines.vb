@@ -16,9 +16,9 @@ Namespace Purchase.Documents
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
             'Runtime_OrderWarehouse_ID
-            Properties.Add("Runtime_OrderWarehouse_ID", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+            Properties.Add("Runtime_OrderWarehouse_ID", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
             'Runtime_OrderAccount_ID
-            Properties.Add("Runtime_OrderAccount_ID", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Long, True)
+            Properties.Add("Runtime_OrderAccount_ID", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
         End Sub
 #End Region
 

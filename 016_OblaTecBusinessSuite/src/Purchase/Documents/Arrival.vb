@@ -74,7 +74,7 @@ Namespace Purchase.Documents
             MyBase.OnMenuItemClick(Key, button)
             Select Case Key
                 Case "Cancel"
-                    If MsgBox("ReallyDeleteArrival", , MessageBoxStyle.Question, MessageBoxButtonStyle.Buttons2) = MessageBoxButton.Yes Then
+                    If MsgBox("ReallyDeleteArrival", , MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo) = MessageBoxButton.Yes Then
                         ' An unsaved document is just closed. A saved one is deleted.
                         If ID = 0 Then
                             Me.Close()
@@ -135,23 +135,23 @@ Namespace Purchase.Documents
             If Not SuppressSubRequests AndAlso Me.m_saving = False Then
                 Dim MsgRes As MessageBoxButton
                 If Menus("Release").Enabled Then
-                    MsgRes = MsgBox("SaveDiscardChangesCancel", "Save", MessageBoxStyle.Question, MessageBoxButtonStyle.Buttons3, , "Save;DiscardChanges;Cancel")
+                    MsgRes = MsgBox("SaveDiscardChangesCancel", "Save", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNoCancel, , "Save;DiscardChanges;Cancel")
                 Else
-                    MsgRes = MsgBox("DiscardChangesCancel", , MessageBoxStyle.Question, MessageBoxButtonStyle.Buttons2, , "DiscardChanges;Cancel")
+                    MsgRes = MsgBox("DiscardChangesCancel", , MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, , "DiscardChanges;Cancel")
                 End If
                 Select Case MsgRes
-                    Case MessageBoxButton.Button1
+                    Case MessageBoxButton.Yes
                         ' Release already saves the document, so DontSave stops a second save, and
                         ' m_cancelled makes OnClose veto the close that follows.
                         Menus("Release").Click()
                         Me.m_cancelled = True
                         DontSave = True
-                    Case MessageBoxButton.Button0, MessageBoxButton.Button3
+                    Case MessageBoxButton.Yes, MessageBoxButton.Cancel
                         ' Discarding deletes the whole document instead of only dropping the
                         ' edits.
                         Delete()
                         DontSave = True
-                    Case MessageBoxButton.Button2
+                    Case MessageBoxButton.No
                         ' Aborts the close through the exception. OnClose also vetoes it once
                         ' through m_cancelled.
                         Me.m_cancelled = True

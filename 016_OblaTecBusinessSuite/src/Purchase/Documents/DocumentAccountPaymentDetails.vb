@@ -174,9 +174,9 @@ Namespace Purchase.Documents
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Properties.Add("PurchaseDocument_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtInt, True, PropertyInfo.ContentType.Undefined, 0)
-            Properties.Add("PurchaseDocument_BankAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtInt, True, PropertyInfo.ContentType.Undefined, 0)
-            With Properties.Add("PurchaseDocument_AccountPaymentDetail_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtInt, True, PropertyInfo.ContentType.Undefined, 0)
+            Properties.Add("PurchaseDocument_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("PurchaseDocument_BankAccount_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            With Properties.Add("PurchaseDocument_AccountPaymentDetail_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
                 .RequiresValue = True
                 .BrowseGUID = "59861711-4bb3-49a1-a1a3-a4abbaaa37a6"
                 ' Only active payment details of the current account and of the chosen payment
@@ -184,35 +184,35 @@ Namespace Purchase.Documents
                 .UserValidationRuleSQL = "AccountPaymentDetail_Account_ID = [{PurchaseDocument_Account_ID}] AND AccountPaymentDetail_BOID = [{AccountPaymentDetail_BusinessObject_ID}] AND AccountPaymentDetail_Active = 1"
             End With
 
-            With Properties.Add("AccountPaymentDetail_BusinessObject_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtInt, True, PropertyInfo.ContentType.Undefined, 0)
+            With Properties.Add("AccountPaymentDetail_BusinessObject_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
                 .RequiresValue = True
                 .BrowseGUID = "6757bd16-bb73-4418-96b9-0371e087edee"
                 .UserValidationRuleSQL = "Stream_ID IN ([{GetBusinessObjectGroupMemberIDs(59861711-4bb3-49a1-a1a3-a4abbaaa37a6)}])"
             End With
 
-            Properties.Add("IBAN_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).RequiresValue = True
-            Properties.Add("IBAN_AccountPaymentDetail_BankIdentifierCode", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).RequiresValue = True
-            With Properties.Add("IBAN_AccountPaymentDetail_PaymentChargingRule_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtInt, True, PropertyInfo.ContentType.Undefined, 0)
+            Properties.Add("IBAN_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+            Properties.Add("IBAN_AccountPaymentDetail_BankIdentifierCode", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+            With Properties.Add("IBAN_AccountPaymentDetail_PaymentChargingRule_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
                 .RequiresValue = True
                 .BrowseGUID = Constants.Finance.Objects.PaymentChargingRule.Guid
             End With
-            Properties.Add("IBAN_AccountPaymentDetail_ReferenceNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).RequiresValue = False
-            Properties.Add("Cash_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).RequiresValue = True
+            Properties.Add("IBAN_AccountPaymentDetail_ReferenceNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = False
+            Properties.Add("Cash_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
 
             ' Payment slip fields start read-only. OnCheckReadOnly later sets the account number
             ' and key from PaymentDetailsId, so only the reference number stays read-only.
-            Properties.Add("PaymentSlip_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).ReadOnly = True
-            Properties.Add("PaymentSlip_AccountPaymentDetail_ReferenceNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).ReadOnly = True
-            Properties.Add("PaymentSlip_AccountPaymentDetail_Key", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).ReadOnly = True
+            Properties.Add("PaymentSlip_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
+            Properties.Add("PaymentSlip_AccountPaymentDetail_ReferenceNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
+            Properties.Add("PaymentSlip_AccountPaymentDetail_Key", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).ReadOnly = True
 
-            Properties.Add("QR_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).RequiresValue = True
-            Properties.Add("QR_AccountPaymentDetail_ReferenceNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).RequiresValue = True
+            Properties.Add("QR_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+            Properties.Add("QR_AccountPaymentDetail_ReferenceNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
 
-            Properties.Add("CreditCard_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).RequiresValue = True
+            Properties.Add("CreditCard_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
 
-            Properties.Add("Sepa_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).RequiresValue = True
-            Properties.Add("Sepa_AccountPaymentDetail_BankIdentifierCode", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0)
-            With Properties.Add("Foreign_AccountPaymentDetail_CreditorAgentType", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtNumber, True, PropertyInfo.ContentType.Undefined, 0)
+            Properties.Add("Sepa_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+            Properties.Add("Sepa_AccountPaymentDetail_BankIdentifierCode", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            With Properties.Add("Foreign_AccountPaymentDetail_CreditorAgentType", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
                 .RequiresValue = True
 
                 Dim creditorAgentTypes = New Tools.ListItems(True)
@@ -226,13 +226,13 @@ Namespace Purchase.Documents
                 ' values.
                 .Value = 0
             End With
-            Properties.Add("Foreign_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0).RequiresValue = True
-            Properties.Add("Foreign_AccountPaymentDetail_BankIdentifierCode", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtString, True, PropertyInfo.ContentType.Undefined, 0)
-            With Properties.Add("Foreign_AccountPaymentDetail_PaymentChargingRule_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtInt, True, PropertyInfo.ContentType.Undefined, 0)
+            Properties.Add("Foreign_AccountPaymentDetail_AccountNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+            Properties.Add("Foreign_AccountPaymentDetail_BankIdentifierCode", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            With Properties.Add("Foreign_AccountPaymentDetail_PaymentChargingRule_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
                 .RequiresValue = True
                 .BrowseGUID = Constants.Finance.Objects.PaymentChargingRule.Guid
             End With
-            With Properties.Add("Foreign_AccountPaymentDetail_Bank_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bwfpdtInt, True, PropertyInfo.ContentType.Undefined, 0)
+            With Properties.Add("Foreign_AccountPaymentDetail_Bank_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
                 .RequiresValue = True
                 .BrowseGUID = Constants.Finance.Objects.ForeignBank.Guid
             End With

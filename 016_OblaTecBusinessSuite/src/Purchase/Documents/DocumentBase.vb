@@ -27,7 +27,7 @@ Public Class DocumentBase : Inherits SalesPurchaseBase.Documents.DocumentBase
                 ' and never blocks the save.
                 Case "PurchaseDocument_Account_ID", "PurchaseDocument_Number"
                     If Not Properties("PurchaseDocument_Account_ID").IsEmpty _
-                    AndAlso Properties("PurchaseDocument_Number").ContentType <> PropertyInfo.ContentType.DontTrack _
+                    AndAlso Properties("PurchaseDocument_Number").ContentType <> PropertyInfo.ContentType.ctManagedValue _
                     AndAlso Not Properties("PurchaseDocument_Number").IsEmpty _
                     AndAlso CInt(GetSQLValue("SELECT COUNT(*) FROM terpPurchaseDocuments" & _
                         " WHERE PurchaseDocument_ID <> " & ID & _
@@ -174,7 +174,7 @@ Public Class DocumentBase : Inherits SalesPurchaseBase.Documents.DocumentBase
         End If
     End Sub
 
-    <CallableAction(CallableActionMode.RelatedItems)> _
+    <CallableAction(CallableActionMode.SharedAction)> _
     Public Shared Sub UndoClearingPayment(ByVal aci As ActionCallerInfo)
         Dim callingItem As BusinessItem = aci.GetCallingBusinessItem()
 
@@ -268,7 +268,7 @@ Public Class DocumentBase : Inherits SalesPurchaseBase.Documents.DocumentBase
         Call CreateItem("197d99ab-7709-4239-a401-0c11ff27f577").ShowDialog()
     End Sub
 
-    <CallableAction(CallableActionMode.RelatedItems)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub GenerateActivities(ByVal aci As ActionCallerInfo)
         If aci.RelatedItemIDRange.Length > 0 Then
             Dim wizard As Activities.GenerateActivityWizard = _
@@ -301,7 +301,7 @@ Public Class DocumentBase : Inherits SalesPurchaseBase.Documents.DocumentBase
         Dim newItemGuid = New PurchaseDocumentCopyConversion(Application, Portal, BusinessObject.GUID, documentGuid, AccountID, ProjectId, RecalculatePrices).ConvertDocuments({ID}, Nothing, Nothing)
         Hide()
         Close()
-        Portal.CurrentInstance.OpenItem(newItemGuid, BusinessItem.OpenStyle.ShowDialog).Show()
+        Portal.CurrentInstance.OpenItem(newItemGuid, BusinessItem.OpenStyle.Normal).Show()
     End Sub
 
     Public Overrides Function IsDeletedToRecycleBin() As Boolean

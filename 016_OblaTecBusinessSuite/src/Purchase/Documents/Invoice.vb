@@ -31,15 +31,15 @@ Public Class Invoice
     Protected Overrides Sub OnCreate()
         ' These runtime properties are added before MyBase.OnCreate, so they already exist while
         ' the base creation runs.
-        Dim p As BusinessProperty = Properties.Add("Runtime_Product_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, Infos.PropertyInfo.ContentType.None, 0)
+        Dim p As BusinessProperty = Properties.Add("Runtime_Product_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         p.BrowseGUID = "a91394fa-4495-4c0a-9f1b-fbd334ddeefe"
         p.MustNotSave = False
 
-        Dim pv As BusinessProperty = Properties.Add("Runtime_ProductVariant_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, Infos.PropertyInfo.ContentType.None, 0)
+        Dim pv As BusinessProperty = Properties.Add("Runtime_ProductVariant_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         pv.BrowseGUID = "1d825345-757b-4da8-8c50-751924548817"
         pv.MustNotSave = False
 
-        Dim property_Runtime_KeepAddress As BusinessProperty = Properties.Add("Runtime_KeepAddress", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, True, Infos.PropertyInfo.ContentType.None, 0)
+        Dim property_Runtime_KeepAddress As BusinessProperty = Properties.Add("Runtime_KeepAddress", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         property_Runtime_KeepAddress.Value = False
         property_Runtime_KeepAddress.MustNotSave = False
 
@@ -624,7 +624,7 @@ Public Class Invoice
 #End Region
 
 
-    <CallableAction(CallableActionMode.ManualEx)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub AttachScanDocumentToInvoice()
         ' The timestamp keeps repeated scans from reusing one temp file name; ScanDocument may
         ' return a different path.
@@ -645,7 +645,7 @@ Public Class Invoice
         End If
     End Sub
 
-    <CallableAction(CallableActionMode.ManualEx)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub AttachFilesToInvoice()
         ' Before the first save only one PDF is taken, as a preview file.
         If ID = 0 Then
@@ -671,7 +671,7 @@ Public Class Invoice
         End If
     End Sub
 
-    <CallableAction(CallableActionMode.ManualDef)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetInvoiceStatusChecking()
         ' Pending changes are saved and properties reloaded, so the totals compared are the stored
         ' ones.
@@ -694,7 +694,7 @@ Public Class Invoice
         End If
     End Sub
 
-    <CallableAction(CallableActionMode.ManualDef)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetInvoiceStatusReleased()
         If CDec(Properties("PurchaseDocument_InvoiceTotal").Value) <> CDec(Properties("PurchaseDocument_AmountTotal").Value) Then _
             Throw New Nortavex.LocalizableException("PurchaseInvoiceAmountTotalNotEqualToInvoiceTotalError", "Action failed: total amount is not equal to sum of items")
@@ -754,7 +754,7 @@ Public Class Invoice
 
 #End Region
 
-    <CallableAction(CallableActionMode.Auto)>
+    <CallableAction(CallableActionMode.None)>
     Public Async Sub ReadQRCode()
         ' QR reading works only for an unsaved invoice whose preview shows a file.
         If ID = 0 AndAlso ScanPreview IsNot Nothing AndAlso Not String.IsNullOrEmpty(ScanPreview.DocumentPath) Then

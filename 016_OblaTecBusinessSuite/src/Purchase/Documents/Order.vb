@@ -199,7 +199,7 @@ WHERE PurchaseDocumentItem_PurchaseDocument_ID = {0}", Me.ID)
         End If
         ' Opened exclusively, waiting for the lock, so remaining is recomputed from current
         ' values.
-        Dim sourceDocumentItem As BusinessItem = OpenItem(documentItemId, BusinessItem.OpenStyle.ExclusiveWaiting)
+        Dim sourceDocumentItem As BusinessItem = OpenItem(documentItemId, BusinessItem.OpenStyle.OpenForWrite)
         Try
             Dim remaining As Decimal = (sourceDocumentItem.Properties("PurchaseDocumentItem_Quantity").ValueAsDecimal - sourceDocumentItem.Properties("PurchaseDocumentItem_Delivered_Quantity").ValueAsDecimal) - sourceDocumentItem.Properties("PurchaseDocumentItem_Cancelled_Quantity").ValueAsDecimal
             ' With remaining 5, a quantity of 5 is allowed and 6 is rejected.

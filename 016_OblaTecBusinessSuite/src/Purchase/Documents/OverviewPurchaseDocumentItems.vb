@@ -32,7 +32,7 @@ Public Class OverviewPurchaseDocumentItems
             ' A zero parent ID means the row has no document to open, so the event passes on to
             ' the base handler.
             If PurchaseID <> 0 Then
-                Dim BI As BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItem(PurchaseID, PurchaseBOID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Default)
+                Dim BI As BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItem(PurchaseID, PurchaseBOID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal)
                 BI.Show()
                 Try
                     ' Selects the line in the parent's positions grid. If that grid cannot be
@@ -43,7 +43,7 @@ Public Class OverviewPurchaseDocumentItems
                 Catch
                 End Try
                 ' The item is opened through the parent item rather than the portal.
-                Dim AI As BW2Browser.BusinessObjects.BusinessItem = BI.OpenItem(PurchaseItemID, PurchaseItemBOID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Default)
+                Dim AI As BW2Browser.BusinessObjects.BusinessItem = BI.OpenItem(PurchaseItemID, PurchaseItemBOID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal)
                 AI.Show()
                 ' Skips the base handler once both items are shown.
                 Exit Sub

@@ -57,7 +57,7 @@ Namespace Purchase.Documents
         End Function
 
         Protected Overridable Sub OnAfterProcessTo(targetDocumentGuid As String)
-            Portal.OpenItem(targetDocumentGuid, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenEdit).Show()
+            Portal.OpenItem(targetDocumentGuid, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite).Show()
         End Sub
 
     End Class

@@ -65,7 +65,7 @@ Namespace Purchase.Documents
         ''' Opens the transfer form prefilled with this request's id, object guid, subject and
         ''' number, with purchase order as the target. Nothing is saved here.
         ''' </summary>
-        <CallableAction(CallableActionMode.Custom)> _
+        <CallableAction(CallableActionMode.None)> _
         Public Sub ProcessToPurchaseOrder()
             Dim ToBI As OblaTec.BW2Browser.BusinessObjects.BusinessItem
 

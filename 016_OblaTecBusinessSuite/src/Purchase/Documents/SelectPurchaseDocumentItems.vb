@@ -27,14 +27,14 @@ Namespace Purchase.Documents
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
             Menus.Add("AddDocumentItemsToInvoice", "AddDocumentItemsToInvoice", "services_checked", "")
-            Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, PropertyInfo.ContentType.PlainText, 0)
-            Properties.Add("Runtime_PurchaseDocument_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, PropertyInfo.ContentType.PlainText, 0)
-            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, PropertyInfo.ContentType.PlainText, 0)
-            Properties.Add("Runtime_DropTarget_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, PropertyInfo.ContentType.PlainText, 0)
+            Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_PurchaseDocument_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_DropTarget_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             ' The start order and step place the copied lines after the target. For example, order
             ' 5 and step 0.001 give three lines the orders 5.001, 5.002 and 5.003.
-            Properties.Add("Runtime_DropTarget_NodeOrder", BusinessProperty.BusinessPropertyDataTypeEnum.Dec, True, PropertyInfo.ContentType.PlainText, 0).Value = 0
-            Properties.Add("Runtime_DropTarget_NodeOrderStep", BusinessProperty.BusinessPropertyDataTypeEnum.Dec, True, PropertyInfo.ContentType.PlainText, 0).Value = 0.001
+            Properties.Add("Runtime_DropTarget_NodeOrder", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0).Value = 0
+            Properties.Add("Runtime_DropTarget_NodeOrderStep", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0).Value = 0.001
         End Sub
 
         Protected Overrides Sub OnLayout()

@@ -268,14 +268,14 @@ Namespace Reports.ActiveReport
         Private Sub FillReportTable()
             If m_TableReport Is Nothing Then
                 m_TableReport = New Table
-                m_TableReport.Columns.Add("ReportFileName", BW2Global.DataTypeEnum.String)
-                m_TableReport.Columns.Add("ReportName", BW2Global.DataTypeEnum.String)
-                m_TableReport.Columns.Add("ReportToday", BW2Global.DataTypeEnum.DateTime)
-                m_TableReport.Columns.Add("ReportAdditionalCaption1", BW2Global.DataTypeEnum.String)
-                m_TableReport.Columns.Add("ReportAdditionalCaption2", BW2Global.DataTypeEnum.String)
-                m_TableReport.Columns.Add("ReportAdditionalCaption3", BW2Global.DataTypeEnum.String)
-                m_TableReport.Columns.Add("RuntimeDataRowIndex", BW2Global.DataTypeEnum.Long)
-                m_TableReport.Columns.Add("ReportAsPdf", BW2Global.DataTypeEnum.Long)
+                m_TableReport.Columns.Add("ReportFileName", BW2Global.DataTypeEnum.tString)
+                m_TableReport.Columns.Add("ReportName", BW2Global.DataTypeEnum.tString)
+                m_TableReport.Columns.Add("ReportToday", BW2Global.DataTypeEnum.tDate)
+                m_TableReport.Columns.Add("ReportAdditionalCaption1", BW2Global.DataTypeEnum.tString)
+                m_TableReport.Columns.Add("ReportAdditionalCaption2", BW2Global.DataTypeEnum.tString)
+                m_TableReport.Columns.Add("ReportAdditionalCaption3", BW2Global.DataTypeEnum.tString)
+                m_TableReport.Columns.Add("RuntimeDataRowIndex", BW2Global.DataTypeEnum.tLong)
+                m_TableReport.Columns.Add("ReportAsPdf", BW2Global.DataTypeEnum.tLong)
                 m_TableReport.Rows.Add(1)
             End If
             m_TableReport.SetValue(0, "ReportFileName", Me.ReportEngine.ReportFile)
@@ -874,13 +874,13 @@ Namespace Reports.ActiveReport
                         ' objects, Integer 0 for constant, numeric and currency, Date.MinValue for
                         ' dates, and the SQL text '' otherwise.
                         Select Case BO.PropertyInfos.Item(p).DataType
-                            Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BusinessObjectDataType
+                            Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID
                                 result(BO.PropertyInfos.Item(p).Name) = 0&
-                            Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.ConstantDataType,
-                                    BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.NumericDataType,
-                                    BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.CurrencyDataType
+                            Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone,
+                                    BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal,
+                                    BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal
                                 result(BO.PropertyInfos.Item(p).Name) = 0I
-                            Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.DateTimeDataType
+                            Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate
                                 result(BO.PropertyInfos.Item(p).Name) = Date.MinValue
                             Case Else
                                 result(BO.PropertyInfos.Item(p).Name) = "''"

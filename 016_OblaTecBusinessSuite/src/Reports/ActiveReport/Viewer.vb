@@ -1224,7 +1224,7 @@ Namespace Reports.ActiveReport
         ''' </summary>
         Private Sub ResetBItem(ByVal ItemNr As Integer)
             Dim ItemID As Int64 = Me.GetBItemIDbyIndex(ItemNr)
-            Dim BI As BW2Browser.BusinessObjects.BusinessItem = Me.Portal.OpenItem(ItemID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.DontLockForEdit)
+            Dim BI As BW2Browser.BusinessObjects.BusinessItem = Me.Portal.OpenItem(ItemID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
 
             If Not Me.m_currentBI Is Nothing Then
                 Me.m_currentBI.Close()
@@ -1312,7 +1312,7 @@ Namespace Reports.ActiveReport
                 Me.m_ReportEngine.DisposeReport()
                 Dim s As String = Me.GetCaptionByKey("BW2RunReportFailed")
                 Me.Portal.Trace.Log(s & vbNewLine & ex.Message, Me)
-                Me.MsgBox(s & vbNewLine & ex.Message, "Prime", BW2Browser.Forms.MessageBoxStyle.OK)
+                Me.MsgBox(s & vbNewLine & ex.Message, "Prime", BW2Browser.Forms.MessageBoxStyle.Information)
             End Try
         End Sub
 
@@ -1377,7 +1377,7 @@ Namespace Reports.ActiveReport
 
             Catch ex As Exception
                 Me.Portal.Trace.Log(ex, Me)
-                Me.MsgBox(ex.Message, "Prime", BW2Browser.Forms.MessageBoxStyle.OK)
+                Me.MsgBox(ex.Message, "Prime", BW2Browser.Forms.MessageBoxStyle.Information)
             End Try
 
         End Function

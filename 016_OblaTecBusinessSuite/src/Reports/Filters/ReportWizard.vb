@@ -65,8 +65,8 @@ Namespace Reports.Filters
 
         Protected Overrides Sub OnAddProperties()
             MyBase.OnAddProperties()
-            Me.Properties.Add("Runtime_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.PROPERTY_DATE, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Business)
-            Me.Properties.Add("Runtime_DateUntil", BusinessProperty.BusinessPropertyDataTypeEnum.PROPERTY_DATE, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Business)
+            Me.Properties.Add("Runtime_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Me.Properties.Add("Runtime_DateUntil", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
         End Sub
 
         Protected Overrides Sub OnFillProperties()
@@ -110,7 +110,7 @@ Namespace Reports.Filters
                 Try
                     ' Setting DialogResult can raise BW2DataException. It is reported through
                     ' OnDataException and marked handled instead of propagating.
-                    Me.DialogResult = BusinessItem.BW2DialogResult.DIALOG_OK
+                    Me.DialogResult = BusinessItem.BW2DialogResult.OK
                 Catch ex As OblaTec.BW2Browser.BusinessObjects.BW2DataException
                     e.Handled = True
                     Me.OnDataException(ex, False)

@@ -12,10 +12,10 @@ Public Class AddCreditors
         Me.Menus.Add("Close", "Close", "", "")
         Me.Menus.Add("MarkNotChargeable", "MarkNotChargeable", "Document7", "")
         ' MarkNotChargeable applies to the rows selected in TGCreditors.
-        Me.AddMenuItemController("MarkNotChargeable", "TGCreditors", "Custom", BusinessObjects.BusinessItem.MenuItemControllerType.Selection)
+        Me.AddMenuItemController("MarkNotChargeable", "TGCreditors", "Custom", BusinessObjects.BusinessItem.MenuItemControllerType.ContextMenu)
 
-        Me.Properties.Add("Runtime_Account_ID", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, Infos.PropertyInfo.ContentType.Text, 0)
-        Dim Pr As BusinessObjects.BusinessProperty = Me.Properties.Add("Runtime_Product_ID", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True, Infos.PropertyInfo.ContentType.Text, 0)
+        Me.Properties.Add("Runtime_Account_ID", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
+        Dim Pr As BusinessObjects.BusinessProperty = Me.Properties.Add("Runtime_Product_ID", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
         Pr.BrowseGUID = "a91394fa-4495-4c0a-9f1b-fbd334ddeefe"
         Pr.UserValidationRuleSQL = "Product_BOID IN (" & Portal.ConfigurationInfo.BusinessObjectGroupInfos("aa88bfc9-a73c-4687-ad8d-79909dac492e").MembersID & ")"
         Pr.RequiresValue = True
@@ -136,7 +136,7 @@ Public Class AddCreditors
                 dbs.AddLockItem(lngPurchaseDocumentID, lngPurchaseDocumentBOID)
                 ' Links the purchase document to the parent sales document.
                 dbs.AddSQL("UPDATE terpPurchaseDocuments SET PurchaseDocument_SalesDocument_ID=" & Me.Parent.ID & " WHERE PurchaseDocument_ID=" & lngPurchaseDocumentID)
-                Portal.PostServerEvent(dbs, Global.OblaTec.BW2Global.ServerEventEnum.DocumentCreditorLinkChanged, lngPurchaseDocumentID, lngPurchaseDocumentBOID, Long.MaxValue, Long.MaxValue, "", "")
+                Portal.PostServerEvent(dbs, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, lngPurchaseDocumentID, lngPurchaseDocumentBOID, Long.MaxValue, Long.MaxValue, "", "")
                 dbs.AddUnlockItem(lngPurchaseDocumentID, lngPurchaseDocumentBOID)
             Next
             dbs.Execute()

@@ -29,11 +29,11 @@ Namespace Sales.Documents
 
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
-			MyBase.Properties.Add("Runtime_DropTarget_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
-			MyBase.Properties.Add("Runtime_DropTarget_NodeOrder", BusinessProperty.BusinessPropertyDataTypeEnum.Float, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0).Value = 0
+			MyBase.Properties.Add("Runtime_DropTarget_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+			MyBase.Properties.Add("Runtime_DropTarget_NodeOrder", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).Value = 0
 			' Defaults before any drop: parent ID 0, start position 0, and 0.001 between copied
 			' items.
-			MyBase.Properties.Add("Runtime_DropTarget_NodeOrderStep", BusinessProperty.BusinessPropertyDataTypeEnum.Float, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0).Value = 0.001
+			MyBase.Properties.Add("Runtime_DropTarget_NodeOrderStep", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0).Value = 0.001
 		End Sub
 
 		#End Region
@@ -107,7 +107,7 @@ Namespace Sales.Documents
 			Catch ex As System.Exception
 				' On error the start position stays unchanged.
 				Portal.Trace.Log(ex, Me)
-				MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+				MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			End Try
 		End Sub
 

@@ -19,15 +19,15 @@ Namespace Sales.Documents
         Protected Overrides Sub OnCreate()
 
             Properties.Add("Runtime_Product_ID",
-                           BusinessProperty.BusinessPropertyDataTypeEnum.Identifier,
+                           BusinessProperty.BusinessPropertyDataTypeEnum.tID,
                            True,
-                           PropertyInfo.ContentType.Normal, 0
+                           PropertyInfo.ContentType.ctNormal, 0
                           ).BrowseGUID = "a91394fa-4495-4c0a-9f1b-fbd334ddeefe"
 
             Properties.Add("Runtime_ProductVariant_ID",
-                           BusinessProperty.BusinessPropertyDataTypeEnum.Identifier,
+                           BusinessProperty.BusinessPropertyDataTypeEnum.tID,
                            True,
-                           PropertyInfo.ContentType.Normal, 0
+                           PropertyInfo.ContentType.ctNormal, 0
                           ).BrowseGUID = "0490015d-86a2-4c5a-9d60-f784e0a560e8"
 
             MyBase.OnCreate()
@@ -35,14 +35,14 @@ Namespace Sales.Documents
             Menus.Add("SaveService", "SaveService", "additem", "")
             Menus.Add("Close", "Close", "", "")
 
-            Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True, PropertyInfo.ContentType.Normal, 0)
+            Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
             ' A project must be chosen.
-            Properties.Add("Runtime_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True, PropertyInfo.ContentType.Normal, 0).RequiresValue = True
-            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True, PropertyInfo.ContentType.Normal, 0)
-            Properties.Add("Runtime_Rate", BusinessProperty.BusinessPropertyDataTypeEnum.Number, True, PropertyInfo.ContentType.Normal, 0)
+            Properties.Add("Runtime_Project_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0).RequiresValue = True
+            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("Runtime_Rate", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
             ' A rate of 1.0 is the starting value.
             Properties("Runtime_Rate").Value = 1.0
-            Dim k = Properties.Add("Runtime_AccountingDetail_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True, PropertyInfo.ContentType.Normal, 0)
+            Dim k = Properties.Add("Runtime_AccountingDetail_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
             k.BrowseGUID = "6cc1e780-9930-4780-87e0-3895cacacee5"
             k.RequiresValue = True
             ' A stored value of 0 means the user has no saved choice, so the registry default is
@@ -55,10 +55,10 @@ Namespace Sales.Documents
             End If
 
 
-            Properties.Add("Runtime_DropTarget_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Identifier, True, PropertyInfo.ContentType.Normal, 0)
+            Properties.Add("Runtime_DropTarget_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
             ' The drop target order starts at 0 and advances by 0.001 per created line.
-            Properties.Add("Runtime_DropTarget_NodeOrder", BusinessProperty.BusinessPropertyDataTypeEnum.Number, True, PropertyInfo.ContentType.Normal, 0).Value = 0
-            Properties.Add("Runtime_DropTarget_NodeOrderStep", BusinessProperty.BusinessPropertyDataTypeEnum.Number, True, PropertyInfo.ContentType.Normal, 0).Value = 0.001
+            Properties.Add("Runtime_DropTarget_NodeOrder", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0).Value = 0
+            Properties.Add("Runtime_DropTarget_NodeOrderStep", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0).Value = 0.001
         End Sub
 
         Protected Overrides Sub OnPropertyChanged(sender As BusinessProperty, OldValue As Object)

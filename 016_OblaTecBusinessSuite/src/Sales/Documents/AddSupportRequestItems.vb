@@ -21,7 +21,7 @@ Namespace Sales.Documents
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
             Menus.Add("TransferItems", "TransferItems", "additem")
-            Dim prop As BusinessProperty = Properties.Add("Runtime_Case_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Table)
+            Dim prop As BusinessProperty = Properties.Add("Runtime_Case_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
             prop.BrowseGUID = Nortavex.Business.Constants.CustomerServices.Objects.SupportRequest.Guid
             prop.RequiresValue = True
             Properties.Remove("Runtime_Project_ID")
@@ -120,7 +120,7 @@ Namespace Sales.Documents
             If Not itemTable.Columns.Exists("SalesDocumentItem_Checked") Then
                 ' Checked status is rebuilt from the grid selection on every call, so every row
                 ' gets an explicit value.
-                itemTable.Columns.Add("SalesDocumentItem_Checked", BW2Global.DataTypeEnum.[Boolean]).ValueFormat = ""
+                itemTable.Columns.Add("SalesDocumentItem_Checked", BW2Global.DataTypeEnum.tBoolean).ValueFormat = ""
             End If
             Dim dicQuantities As New Dictionary(Of Long, Decimal)
             Dim invoice As SalesPurchaseBase.Documents.DocumentBase
@@ -170,7 +170,7 @@ Namespace Sales.Documents
                     conversion.ConvertDocumentsToDbs(sourceDocuments, lines, dicQuantities, script)
                     ' The event is posted into the same script, so it is sent only if the script
                     ' executes.
-                    Portal.PostServerEvent(script, BW2Global.ServerEventEnum.OS_SalesDocumentUpdateNeeded, caseId, _
+                    Portal.PostServerEvent(script, BW2Global.ServerEventEnum.UpdateEvent, caseId, _
                                             Portal.GetItemBOID(caseId), Portal.User.ID, Long.MaxValue, "", "")
                     script.Execute()
                 End Using

@@ -53,7 +53,7 @@ Namespace Sales.Documents
                 ' A source may carry at most one document discount line. With more than one, a
                 ' cancellation exception is thrown.
                 If t.RowCount > 1 Then Throw New BusinessObjects.BW2CancelledException("CollectiveInvoice.MultipleDocumentDiscountLines", Nothing)
-                Dim sourceDiscountLine As BusinessItem = sbi.OpenItem(CLng(t.GetValue(0, 0)), BusinessItem.OpenStyle.ReadOnly_BMTNoUpgrade, Nothing)
+                Dim sourceDiscountLine As BusinessItem = sbi.OpenItem(CLng(t.GetValue(0, 0)), BusinessItem.OpenStyle.OpenReadOnly, Nothing)
                 Try
                     Dim targetItem = tbi.CreateItem(Nortavex.Business.Constants.Sales.Objects.DocumentDiscountLine.Guid)
                     targetItem.CopyFrom(sourceDiscountLine)

@@ -60,7 +60,7 @@ Namespace Sales.Documents
 
 					' Each contract is saved in its own transaction. A failure is logged and
 					' rethrown, and contracts already processed keep the new currency.
-					Dim document As DocumentBase = CType(Portal.OpenItem(id, BusinessItem.OpenStyle.OpenForEditWithoutLock), DocumentBase)
+					Dim document As DocumentBase = CType(Portal.OpenItem(id, BusinessItem.OpenStyle.OpenForWrite), DocumentBase)
 					Dim currentContractNumber As Integer = CInt(document.Properties("SalesDocument_Number").Value)
 					Try
 						document.Properties("SalesDocument_Currency_ID").ManagedValue = newCurrencyID
@@ -82,7 +82,7 @@ Namespace Sales.Documents
 								Dim boId As Long = CLng(table.GetValue(table_idx, "SalesDocumentItem_BOID"))
 								Dim documentItem As DocumentItemBase = Nothing
 								Try
-									documentItem = DirectCast(document.OpenItem(itemId, boId, BusinessItem.OpenStyle.OpenForEditWithoutLock), DocumentItemBase)
+									documentItem = DirectCast(document.OpenItem(itemId, boId, BusinessItem.OpenStyle.OpenForWrite), DocumentItemBase)
 									If newCurrencyID <> currentCurrencyId AndAlso boId = Portal.GetItemIDbyGUID("2302b62e-6a2e-4d5c-b2de-599054c823e8") Then
 										DirectCast(documentItem, SalesPurchaseBase.Documents.Items.ProductBase).SetPrizeAndDiscount(True)
 									End If

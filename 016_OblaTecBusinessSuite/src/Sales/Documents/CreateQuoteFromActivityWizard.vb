@@ -34,7 +34,7 @@ Namespace Sales.Documents
 
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
-			Dim salesDocumentProperty As BusinessProperty = Me.Properties.Add("Runtime_SalesDocument_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LargeIntegerNumber)
+			Dim salesDocumentProperty As BusinessProperty = Me.Properties.Add("Runtime_SalesDocument_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
 			salesDocumentProperty.BrowseGUID = BusinessLogic.Constants.Sales.Objects.Quote.Guid
 			salesDocumentProperty.RequiresValue = True
 		End Sub

@@ -38,7 +38,7 @@ Public Class CreditNote
             ' The integrity check sits between this mark and an empty one, so only this check
             ' carries the closed-period mark.
             dbs.AddMark("InvoiceDateInClosedBookingPeriod")
-            dbs.AddCheck(BW2Global.CheckType.IntegrityCheckInvalid, Me.ReplaceSQL("[{SQLTemplate.FinancialDocuments.SelectOpeningDocumentsWithClosedPeriod(FDCompany=" & Me.CompanyId & ", FDDate=" & BusinessObjects.BusinessProperty.GetTimeStamp(Me.DocumentDate, DateFormat.ShortDate) & ")}]", True, Nothing, False))
+            dbs.AddCheck(BW2Global.CheckType.Empty, Me.ReplaceSQL("[{SQLTemplate.FinancialDocuments.SelectOpeningDocumentsWithClosedPeriod(FDCompany=" & Me.CompanyId & ", FDDate=" & BusinessObjects.BusinessProperty.GetTimeStamp(Me.DocumentDate, DateFormat.ShortDate) & ")}]", True, Nothing, False))
             dbs.AddMark("")
         End If
     End Sub

@@ -87,14 +87,14 @@ Namespace Sales.Documents
 
                 If e.Name = "MenuItem.DeleteItem" Then
                     If IsDeleteItemProhibited(sender.SelectedItemID, tg.SelectedItemBOID) Then
-                        MsgBox("DeliveryNoteWithDependenciesRestrictions", "Prime", Forms.MessageBoxStyle.OkOnly, Forms.MessageBoxButtonStyle.Information, Nothing, "")
+                        MsgBox("DeliveryNoteWithDependenciesRestrictions", "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
                         e.Handled = True
                     End If
 
                     If Not e.Handled Then
                         Dim msgKey As String = Nothing
                         If IsOperationProhibitedByQuantity(sender.SelectedItemID, msgKey) Then
-                            MsgBox(msgKey, "Prime", Forms.MessageBoxStyle.OkOnly, Forms.MessageBoxButtonStyle.Information, Nothing, "")
+                            MsgBox(msgKey, "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
                             e.Handled = True
                         End If
                     End If
@@ -107,7 +107,7 @@ Namespace Sales.Documents
                         If dde.DropTarget_BOID = Portal.GetItemIDbyGUID(GUID_SALES_LINE_SUBTOTAL) OrElse
                                 dde.DragSource_ParentID <> dde.DropTarget_ParentID Then
 
-                            MsgBox("DeliveryNoteWithDependenciesRestrictions", "Prime", Forms.MessageBoxStyle.OkOnly, Forms.MessageBoxButtonStyle.Information, Nothing, "")
+                            MsgBox("DeliveryNoteWithDependenciesRestrictions", "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
                             dde.Handled = True
                         End If
                     End If
@@ -117,7 +117,7 @@ Namespace Sales.Documents
                     If Not e.Handled Then
                         Dim msgKey As String = Nothing
                         If IsOperationProhibitedByQuantity(sender.SelectedItemID, msgKey) Then
-                            MsgBox(msgKey, "Prime", Forms.MessageBoxStyle.OkOnly, Forms.MessageBoxButtonStyle.Information, Nothing, "")
+                            MsgBox(msgKey, "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
                             e.Handled = True
                         End If
                     End If
@@ -132,7 +132,7 @@ Namespace Sales.Documents
             ' lines stay exempt.
             If Constants.Sales.Groups.Lines.IsMember(Key) Then
                 If IsCreateItemProhibited(Portal.GetItemIDbyGUID(Key)) Then
-                    MsgBox("DeliveryNoteWithDependenciesRestrictions", "Prime", Forms.MessageBoxStyle.OkOnly, Forms.MessageBoxButtonStyle.Information, Nothing, "")
+                    MsgBox("DeliveryNoteWithDependenciesRestrictions", "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
                     Return
                 End If
             End If
@@ -144,7 +144,7 @@ Namespace Sales.Documents
             ' Line type 0 is passed, so the page-break and text exemption does not apply to adding
             ' from documents.
             If IsCreateItemProhibited(0) Then
-                MsgBox("DeliveryNoteWithDependenciesRestrictions", "Prime", Forms.MessageBoxStyle.OkOnly, Forms.MessageBoxButtonStyle.Information, Nothing, "")
+                MsgBox("DeliveryNoteWithDependenciesRestrictions", "Prime", Forms.MessageBoxStyle.Information, Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Return
             End If
 
@@ -240,13 +240,13 @@ Namespace Sales.Documents
             Return True
         End Function
 
-        <CallableAction(CallableActionMode.Collective)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub GenerateCollectiveInvoice(aci As ActionCallerInfo)
             Dim gen = New DeliveryNoteInvoiceGenerationWizard(Portal.CurrentInstance.Application.StartItem)
             gen.GenerateWithProgressItem(aci.RelatedItemIDRange, New DeliveryNoteCollectiveInvoiceGrouping(), New DeliveryNoteCollectiveInvoiceGenerator())
         End Sub
 
-        <CallableAction(CallableActionMode.CheckNothing)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub ProcessToInvoice()
             Dim bi = CreateItem(Constants.Sales.Objects.TransferToInvoice.Guid, False)
             bi.Properties("Runtime_Source_Item_ID").Value = ID
@@ -257,7 +257,7 @@ Namespace Sales.Documents
             bi.Show()
         End Sub
 
-        <CallableAction(CallableActionMode.CheckNothing)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub StartDeliveryOnPOS()
             ' Packing needs a released note. A note still in Editing is rejected.
             If CLng(Properties("SalesDocument_Edit_Status_Dimension_ID").ManagedValue) = SalesPurchaseBase.DocumentEditStatus.ID.Editing Then
@@ -380,12 +380,12 @@ Namespace Sales.Documents
             End Using
         End Sub
 
-        <CallableAction(CallableActionMode.CheckAll)>
+        <CallableAction(CallableActionMode.None)>
         Public Overrides Sub SetEditStatus_ManuallyClosed()
             ' Only the first item of a multi-item action asks for confirmation, and only in
             ' interactive mode. A refusal is stored as Ok, so the remaining items skip the close
             ' below.
-            If ActionCallerInfo.IsFirst AndAlso Application.Interactive AndAlso MsgBox("ManuallyCloseDocumentConfirmation", "Prime", Forms.MessageBoxStyle.YesNo, Forms.MessageBoxButtonStyle.Question, Nothing, "") <> Forms.MessageBoxButton.Yes Then
+            If ActionCallerInfo.IsFirst AndAlso Application.Interactive AndAlso MsgBox("ManuallyCloseDocumentConfirmation", "Prime", Forms.MessageBoxStyle.Question, Forms.MessageBoxButtonStyle.YesNo, Nothing, "") <> Forms.MessageBoxButton.Yes Then
                 ActionCallerInfo.MultiActionAnswer = Forms.MessageBoxButton.Ok
                 Return
             End If
@@ -395,7 +395,7 @@ Namespace Sales.Documents
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.Collective)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ShowDeliveryAddressesOnGoogleMap(ByVal aci As ActionCallerInfo)
             If aci.RelatedItemIDRange.Length > 0 Then
                 If aci.RelatedItemIDRange.Length > 10 Then
@@ -497,7 +497,7 @@ Namespace Sales.Documents
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.CheckNothing)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub ProcessFromOrder()
             Dim documentIdSearch As String = "SELECT SalesDocument_ID, SalesDocument_Number, SalesDocument_Subject " &
                     " FROM terpSalesDocuments " &
@@ -612,7 +612,7 @@ Namespace Sales.Documents
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.CheckNothing)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetDeliveryStatus_NotDelivered()
             ' Runs before any status change, so a refused reopen leaves the note untouched.
             AssertIsAllowedToReopen("DeliveryNoteCannotBeReopenedDueToDependencies", "DeliveryNoteCannotBeReopenedDuePackedLines", True)
@@ -623,7 +623,7 @@ Namespace Sales.Documents
             Save()
         End Sub
 
-        <CallableAction(CallableActionMode.CheckNothing)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetDeliveryStatus_Delivering()
             Properties(Prefix & "Document_Delivery_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DeliveryStatus.ID.Delivering
             Properties(Prefix & "Document_Edit_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DocumentEditStatus.ID.Delivering
@@ -647,7 +647,7 @@ Namespace Sales.Documents
             Save()
         End Sub
 
-        <CallableAction(CallableActionMode.CheckNothing)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetDeliveryStatus_Complete()
             ' Changes only the delivery status. The edit status stays as it is.
             Properties(Prefix & "Document_Delivery_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DeliveryStatus.ID.Complete
@@ -655,7 +655,7 @@ Namespace Sales.Documents
             Save()
         End Sub
 
-        <CallableAction(CallableActionMode.CheckNothing)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub CloseManually()
             Properties(Prefix & "Document_Delivery_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DeliveryStatus.ID.Complete
             ' Unlike SetDeliveryStatus_Complete, this also sets the edit status to ManuallyClosed.

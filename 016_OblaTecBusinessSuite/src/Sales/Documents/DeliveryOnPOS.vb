@@ -32,7 +32,7 @@ Namespace Sales.Documents
         Protected Overrides Sub OnCreate()
             ' Added before the base OnCreate, so the property is already present while the base
             ' sets up.
-            Properties.Add("Runtime_Source_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Table)
+            Properties.Add("Runtime_Source_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID)
             MyBase.OnCreate()
         End Sub
 

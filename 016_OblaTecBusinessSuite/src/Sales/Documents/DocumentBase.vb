@@ -122,7 +122,7 @@ Public MustInherit Class DocumentBase
     Public Shared Sub OnAddActionsMenu(ByVal sharedactions As BusinessObjects.SharedActions, ByVal ItemID As Long, ByVal boi As Infos.BusinessObjectInfo)
         If sharedactions.MenuItem.KeyExists("propertychange") Then
             Dim pcmenu As MenuItem = sharedactions.MenuItem.Item("propertychange")
-            Dim addactions() As Tools.PropertyChangeActionInfo = {New PropertyChangeActionInfo(), New PropertyChangeActionInfo("SalesDocument_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.FromList), New PropertyChangeActionInfo("SalesDocument_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.FromList)}
+            Dim addactions() As Tools.PropertyChangeActionInfo = {New PropertyChangeActionInfo(), New PropertyChangeActionInfo("SalesDocument_Priority_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache), New PropertyChangeActionInfo("SalesDocument_Flag_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache)}
             sharedactions.AddPropertyChangeActions(pcmenu, ItemID, boi, addactions)
         End If
     End Sub
@@ -191,7 +191,7 @@ Public MustInherit Class DocumentBase
     ''' once, then again only if the undo would delete transferred documents. Non-interactive runs
     ''' ask nothing.
     ''' </summary>
-    <CallableAction(CallableActionMode.OnMultiSelect)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub UndoClearingPayment(ByVal aci As ActionCallerInfo)
         Dim item As BusinessItem = aci.GetCallingBusinessItem()
         If item Is Nothing Then
@@ -217,7 +217,7 @@ Public MustInherit Class DocumentBase
         End If
         service.UndoClearingPayment(items)
     End Sub
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetStatusChanged()
         OnBeforeSetEditableStatus()
         SetStatusForChanged()
@@ -228,7 +228,7 @@ Public MustInherit Class DocumentBase
         Properties(Prefix & "Document_Status_Dimension_ID").ManagedValue = DocumentStatus.ID.InProcess
         Properties(Prefix & "Document_Edit_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DocumentEditStatus.ID.Editing
     End Sub
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetStatusSentToDebtor()
         SetStatusForSentToDebtor()
         SetReadOnly()
@@ -247,7 +247,7 @@ Public MustInherit Class DocumentBase
         Properties(Prefix & "Document_Status_Dimension_ID").ManagedValue = DocumentStatus.ID.SentToDebtor
         Properties(Prefix & "Document_Edit_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DocumentEditStatus.ID.Checking
     End Sub
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetStatusAcceptedByDebtor()
         SetStatusForAcceptedByDebtor()
         SetReadOnly()
@@ -259,13 +259,13 @@ Public MustInherit Class DocumentBase
         Properties(Prefix & "Document_Edit_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DocumentEditStatus.ID.Released
         Properties(Prefix & "Document_Invoice_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.InvoiceStatus.ID.Complete
     End Sub
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetStatusStorno()
         Properties(Prefix & "Document_Status_Dimension_ID").ManagedValue = DocumentStatus.ID.Storno
         SetReadOnly()
         Save()
     End Sub
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetStatusClosed()
         ' Cancelling the question leaves the status untouched.
         If Not ActionCallerInfo.IsToInvokeMsgBox("ReallySetStatusClosed", "Action", MessageBoxStyle.Question) Then Exit Sub
@@ -273,7 +273,7 @@ Public MustInherit Class DocumentBase
         SetReadOnly()
         Save()
     End Sub
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetStatusAndEditStatusClosed()
         If Not ActionCallerInfo.IsToInvokeMsgBox("ReallySetStatusClosed", "Action", MessageBoxStyle.Question) Then Exit Sub
         Properties("SalesDocument_Status_Dimension_ID").ManagedValue = DocumentStatus.ID.Closed
@@ -282,7 +282,7 @@ Public MustInherit Class DocumentBase
         Save()
     End Sub
 
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Overrides Sub AddDocumentItems()
         Dim Child As BusinessItem = CreateItem("22d8c0fb-6c19-4347-8e1d-049e13f1a050")
         If Visible Then
@@ -312,7 +312,7 @@ Public MustInherit Class DocumentBase
         Child.ShowDialog()
     End Sub
 
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub CalculateAmountCovered()
         ' Costs are computed for two currencies. Index 0 in the getters below is the document
         ' currency and index 1 the company currency, matching the order of this array.
@@ -337,7 +337,7 @@ Public MustInherit Class DocumentBase
         End If
     End Sub
 
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub CaptureSignature()
         Dim service As BusinessSuite.Documents.CaptureSignatureService = New BusinessSuite.Documents.CaptureSignatureService(Me)
         ' Captured with a 600 by 300 preview of the default report. The preview is refreshed
@@ -346,7 +346,7 @@ Public MustInherit Class DocumentBase
         GeneratePreview()
     End Sub
 
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub CopyDocumentNumber()
         Clipboard.SetText(SalesDocumentNumber.ToString())
     End Sub
@@ -426,10 +426,10 @@ Public MustInherit Class DocumentBase
 
         ' Runtime-only margin properties. CalculateAmountCovered fills them, and server updates to
         ' this document clear them.
-        Properties.Add("Runtime_CoveredAmount", BusinessPropertyDataTypeEnum.Decimal, True)
-        Properties.Add("Runtime_CoveredAmountCC", BusinessPropertyDataTypeEnum.Decimal, True)
-        Properties.Add("Runtime_EffectiveCoveredAmount", BusinessPropertyDataTypeEnum.Decimal, True)
-        Properties.Add("Runtime_EffectiveCoveredAmountCC", BusinessPropertyDataTypeEnum.Decimal, True)
+        Properties.Add("Runtime_CoveredAmount", BusinessPropertyDataTypeEnum.tDecimal, True)
+        Properties.Add("Runtime_CoveredAmountCC", BusinessPropertyDataTypeEnum.tDecimal, True)
+        Properties.Add("Runtime_EffectiveCoveredAmount", BusinessPropertyDataTypeEnum.tDecimal, True)
+        Properties.Add("Runtime_EffectiveCoveredAmountCC", BusinessPropertyDataTypeEnum.tDecimal, True)
 
         ' The account is taken from the parent only for new documents opened from a parent that is
         ' still open.
@@ -741,7 +741,7 @@ Public MustInherit Class DocumentBase
                         Using dbs = Portal.CreateDBScript
                             dbs.AddBeginTransaction()
                             dbs.AddCommitAllTransactionsOnExecute()
-                            PostServerEvent(dbs, ServerEventEnum.ItemUpdated, de.DragSource_ID, de.DragSource_BOID, "")
+                            PostServerEvent(dbs, ServerEventEnum.UpdateEvent, de.DragSource_ID, de.DragSource_BOID, "")
                             dbs.Execute()
                         End Using
 
@@ -922,7 +922,7 @@ Public MustInherit Class DocumentBase
         End If
     End Sub
 
-    <CallableAction(CallableActionMode.OnMultiSelect)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub AddToRoutePlan(aci As ActionCallerInfo)
         ' The selection is limited to at most 10 documents, all from one company site. The
         ' itinerary constraint is asserted before any plan is offered.
@@ -1005,7 +1005,7 @@ Public MustInherit Class DocumentBase
         End Try
     End Sub
 
-    <CallableAction(CallableActionMode.OnMultiSelect)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub GenerateActivities(ByVal aci As ActionCallerInfo)
         If aci.RelatedItemIDRange.Length = 0 Then
             Return
@@ -1024,7 +1024,7 @@ Public MustInherit Class DocumentBase
         Return CLng(Properties("SalesDocument_Edit_Status_Dimension_ID").OriginalValue) = Constants.Sales.Dimensions.EditStatusDeleted.Id
     End Function
 
-    <CallableAction(CallableActionMode.AlwaysEnabled)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetControllingPersonnel()
         Dim personnelId As Long = Properties("SalesDocument_Controlling_Personnel_ID").ValueAsInt64
         ' AccountId is tested as a Boolean. When no person is set yet, the account's sales person
@@ -1142,7 +1142,7 @@ Public MustInherit Class DocumentBase
     ''' <summary>
     ''' Call the DeliverDocument() of the common DocumentBase for each selected document
     ''' </summary>
-    <CallableAction(CallableActionMode.OnMultiSelect)>
+    <CallableAction(CallableActionMode.SharedAction)>
     Public Shared Async Sub Deliver(ByVal aci As ActionCallerInfo)
         If aci.RelatedItemIDRange?.Length = 0 Then Return
         Dim item As BusinessItem = aci.GetCallingBusinessItem()
@@ -1206,7 +1206,7 @@ Public MustInherit Class DocumentBase
     ''' <summary>
     ''' Stays enabled on read-only documents, so the delivered flag can be reset after release.
     ''' </summary>
-    <CallableAction(CallableActionMode.EnabledWhenReadOnly)>
+    <CallableAction(CallableActionMode.None)>
     Public Sub SetStatusNotDelivered()
         SetDocumentDelivered(False)
     End Sub

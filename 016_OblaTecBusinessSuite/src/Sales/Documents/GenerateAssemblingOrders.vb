@@ -32,8 +32,8 @@ Namespace Sales.Documents
             MyBase.OnCreate()
             ' One shared edit property serves as the checkbox editor for every row. BeforeEditCell
             ' loads it with the row's state and BeforeStopEdit reads it back.
-            Properties.Add("RuntimeEdit_Item_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True)
-            Properties.Add("Runtime_SalesDocument_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Item, True)
+            Properties.Add("RuntimeEdit_Item_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
+            Properties.Add("Runtime_SalesDocument_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
             Menus.Add("GenerateAssemblingOrders", "GenerateAssemblingOrders", "disk", "")
             ' The button stays disabled until UpdateButtonState finds a ticked line.
             Menus("GenerateAssemblingOrders").Enabled = False
@@ -252,7 +252,7 @@ Namespace Sales.Documents
             Try
                 ' The header values are read once, and the document is closed before the loop,
                 ' even if a property read fails.
-                salesDocument = OpenItem(salesDocumentId, BusinessItem.OpenStyle.ReadOnly)
+                salesDocument = OpenItem(salesDocumentId, BusinessItem.OpenStyle.OpenReadOnly)
                 accountId = salesDocument.Properties("SalesDocument_Account_ID").Value
                 accountContactId = salesDocument.Properties("SalesDocument_AccountContact_ID").Value
                 projectId = salesDocument.Properties("SalesDocument_Project_ID").Value
@@ -277,7 +277,7 @@ Namespace Sales.Documents
                         ' only.
                         If productId = 0 Then Throw New ArgumentException("Product should be defined for the order line in order to generate an assembling order from it!")
 
-                        billOfMaterial = CType(OpenItem(productId, BusinessItem.OpenStyle.ReadOnly), BusinessSuite.Products.BillOfMaterial)
+                        billOfMaterial = CType(OpenItem(productId, BusinessItem.OpenStyle.OpenReadOnly), BusinessSuite.Products.BillOfMaterial)
 
                         Dim quantity As Decimal = tgSalesDocumentItems.InnerTable.GetValue(tgSDIRow, "SalesDocumentItem_Quantity")
                         Dim assemblingDocumentId As Long = BusinessSuite.Products.AssemblingDocument.GenerateAssemblingOrder(billOfMaterial, quantity, salesDocumentCompanyId, salesDocumentCompanySiteId)
@@ -286,7 +286,7 @@ Namespace Sales.Documents
                         Try
                             ' GenerateAssemblingOrder returns only an ID, so the new order is
                             ' reopened read-write to copy the sales data onto it.
-                            assemblingDocument = CurrentInstance.OpenItem(assemblingDocumentId, BusinessItem.OpenStyle.ReadWrite)
+                            assemblingDocument = CurrentInstance.OpenItem(assemblingDocumentId, BusinessItem.OpenStyle.OpenForWrite)
                             assemblingDocument.Properties("AssemblingDocument_Account_ID").Value = accountId
                             assemblingDocument.Properties("AssemblingDocument_AccountContact_ID").Value = accountContactId
                             assemblingDocument.Properties("AssemblingDocument_Project_ID").Value = projectId
@@ -374,9 +374,9 @@ Namespace Sales.Documents
                             ' The helper columns are added only once. Item_Checked serves as the
                             ' marker that all three exist.
                             If Not itGrid.Columns.Exists("Item_Checked") Then
-                                itGrid.Columns.Add("Item_Checkable", DataTypeEnum.Boolean)
-                                itGrid.Columns.Add("Item_Readonly", DataTypeEnum.Boolean)
-                                itGrid.Columns.Add("Item_Checked", DataTypeEnum.Integer).ValueFormat = ""
+                                itGrid.Columns.Add("Item_Checkable", DataTypeEnum.tBoolean)
+                                itGrid.Columns.Add("Item_Readonly", DataTypeEnum.tBoolean)
+                                itGrid.Columns.Add("Item_Checked", DataTypeEnum.tInteger).ValueFormat = ""
                             End If
 
                             'Updates state of button if necessary after (unblock) a checkbox

@@ -101,7 +101,7 @@ Namespace Sales.Documents
             Select Case Key
                 Case "Cancel"
                     ' Any answer other than Yes keeps the document.
-                    If MsgBox("ReallyDeleteGoodsIssue", "Prime", MessageBoxStyle.TwoOptionsWithQuestion, MessageBoxButtonStyle.YesNo, Nothing, "") <> MessageBoxButton.Yes Then Return
+                    If MsgBox("ReallyDeleteGoodsIssue", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, Nothing, "") <> MessageBoxButton.Yes Then Return
                     ' An unsaved document has nothing stored to delete, so closing is enough.
                     If ID = 0 Then
                         Me.Close()
@@ -125,7 +125,7 @@ Namespace Sales.Documents
                     Catch ex As BW2DataException
                         OnDataException(ex, False)
                     Catch ex As Exception
-                        MsgBox(ex.Message, "Prime", MessageBoxStyle.OkOnlyWithError, MessageBoxButtonStyle.OkOnly, Nothing, "")
+                        MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OkOnly, Nothing, "")
                     Finally
                         Silent = False
                         m_saving = False
@@ -166,7 +166,7 @@ JOIN terpWarehousesPlacesItems ON SalesDocumentItem_ID = WarehousePlaceItem_Good
 WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUniqueId(r.AsInt64("WarehousePlaceItem_ID"), r.AsInt64("WarehousePlaceItem_BOID"))).ToList()
 
             For Each wp In items
-                Dim wpi As Warehouse.WarehouseItem = Portal.OpenTypedItem(Of Warehouse.WarehouseItem)(wp, BusinessItem.OpenStyle.Wait)
+                Dim wpi As Warehouse.WarehouseItem = Portal.OpenTypedItem(Of Warehouse.WarehouseItem)(wp, BusinessItem.OpenStyle.Normal)
                 Try
                     ' Every linked place takes the current document date, so a changed document
                     ' date reaches the places on each save.
@@ -192,7 +192,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
 
             Dim tbl As Table = DeleteInfo.Portal.GetTable("SELECT WarehousePlaceItem_ID, WarehousePlaceItem_BOID FROM terpWarehousesPlacesItems WHERE WarehousePlaceItem_GoodsIssue_SalesDocumentItem_ID IN (SELECT SalesDocumentItem_ID FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID=" & ItemID & ")")
             For RowIndex As Integer = 0 To tbl.RowCount - 1
-                Dim wpi As BusinessItem = DeleteInfo.Portal.OpenItem(tbl.GetValue(RowIndex, "WarehousePlaceItem_ID"), tbl.GetValue(RowIndex, "WarehousePlaceItem_BOID"), BusinessItem.OpenStyle.LockForEdit)
+                Dim wpi As BusinessItem = DeleteInfo.Portal.OpenItem(tbl.GetValue(RowIndex, "WarehousePlaceItem_ID"), tbl.GetValue(RowIndex, "WarehousePlaceItem_BOID"), BusinessItem.OpenStyle.OpenForWrite)
                 wpi.Properties("WarehousePlaceItem_GoodsIssue_SalesDocumentItem_ID").ManagedValue = Nothing
                 wpi.Properties("WarehousePlaceItem_Status_Dimension_ID").ManagedValue = WarehousePlaceEmpty
                 wpi.Properties("WarehousePlaceItem_DateOut").ManagedValue = Nothing
@@ -211,13 +211,13 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
                 ' Release is enabled only for a stored document in Editing with at least one
                 ' matching item, so Save is offered only then; otherwise only Discard or Cancel.
                 If Menus("Release").Enabled = True Then
-                    ReturnValue = MsgBox("SaveDiscardChangesCancel", "Save", MessageBoxStyle.TwoOptionsWithQuestion, MessageBoxButtonStyle.SaveDiscardChangesCancel, Nothing, "Save;DiscardChanges;Cancel")
+                    ReturnValue = MsgBox("SaveDiscardChangesCancel", "Save", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNoCancel, Nothing, "Save;DiscardChanges;Cancel")
                 Else
-                    ReturnValue = MsgBox("DiscardChangesCancel", "Prime", MessageBoxStyle.TwoOptionsWithQuestion, MessageBoxButtonStyle.YesNo, Nothing, "DiscardChanges;Cancel")
+                    ReturnValue = MsgBox("DiscardChangesCancel", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, Nothing, "DiscardChanges;Cancel")
                 End If
 
                 Select Case ReturnValue
-                    Case MessageBoxButton.Save
+                    Case MessageBoxButton.Yes
                         Try
                             ' Release runs its own save and restores the statuses if that fails,
                             ' so DontSave is set and m_saving is cleared even if Click throws.
@@ -226,7 +226,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
                             m_saving = False
                         End Try
                         DontSave = True
-                    Case MessageBoxButton.DiscardChanges, MessageBoxButton.Yes
+                    Case MessageBoxButton.No, MessageBoxButton.Yes
                         ' Discarding a stored document deletes it, and OnDeleteItem then returns
                         ' its places; an unsaved one (ID 0) is simply not saved.
                         If ID <> 0 Then
@@ -309,7 +309,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
                 ' Nothing or an empty array means no selection, so nothing is queued or executed.
                 If WarehousePlaceItems Is Nothing OrElse WarehousePlaceItems.Length = 0 Then Return
                 For RowIndex As Integer = 0 To WarehousePlaceItems.GetUpperBound(0)
-                    Dim WarehousePlaceItem_Source As BusinessItem = OpenItem(WarehousePlaceItems(RowIndex), BusinessItem.OpenStyle.LockForEdit, Nothing)
+                    Dim WarehousePlaceItem_Source As BusinessItem = OpenItem(WarehousePlaceItems(RowIndex), BusinessItem.OpenStyle.OpenForWrite, Nothing)
 
                     Dim item As BusinessItem = CreateDocumentItem()
                     item.Properties("SalesDocumentItem_ProductVariant_ID").ManagedValue = CLng(WarehousePlaceItem_Source.Properties("WarehousePlaceItem_ProductVariant_ID").Value)
@@ -328,7 +328,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
 
                 DBS.Execute()
             Catch ex As Exception
-                MsgBox(ex.Message, "Prime", MessageBoxStyle.OkOnlyWithError, MessageBoxButtonStyle.OkOnly, Nothing, "")
+                MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OkOnly, Nothing, "")
             End Try
         End Sub
 
@@ -347,7 +347,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
                 Dim WarehousePlaceEmpty As Long = Portal.GetItemIDbyGUID("a5ae5899-5495-4934-9618-51565742b1b8")
 
                 For RowIndex As Integer = 0 To WarehousesPlacesItemsSelected.GetUpperBound(0)
-                    Dim WarehousePlaceItem As BusinessItem = OpenItem(WarehousesPlacesItemsSelected(RowIndex), BusinessItem.OpenStyle.LockForEdit, Nothing)
+                    Dim WarehousePlaceItem As BusinessItem = OpenItem(WarehousesPlacesItemsSelected(RowIndex), BusinessItem.OpenStyle.OpenForWrite, Nothing)
 
                     Dim SalesDocumentItemID As Long = WarehousePlaceItem.Properties("WarehousePlaceItem_GoodsIssue_SalesDocumentItem_ID").Value
                     Dim DocumentItem As Table = GetTable("SELECT SalesDocumentItem_ID, SalesDocumentItem_BOID, SalesDocumentItem_Quantity FROM terpSalesDocumentsItems WHERE SalesDocumentItem_ID=" & SalesDocumentItemID)
@@ -364,7 +364,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
                     ' The place's quantity is taken off the item, e.g. item 10 and place 4 leave
                     ' 6. If the place holds as much as the item or more, the item is deleted.
                     If DocumentItemQuantity > WarehousePlaceItemQuantity Then
-                        Dim DeliveryItem As BusinessItem = OpenItem(SalesDocumentItemID, BusinessItem.OpenStyle.LockForEdit, Nothing)
+                        Dim DeliveryItem As BusinessItem = OpenItem(SalesDocumentItemID, BusinessItem.OpenStyle.OpenForWrite, Nothing)
 
                         DeliveryItem.Properties("SalesDocumentItem_Quantity").ManagedValue = DocumentItemQuantity - WarehousePlaceItemQuantity
                         DeliveryItem.SaveAndCloseToDBScript(DBS, False)
@@ -375,7 +375,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
                     DBS.Execute()
                 Next
             Catch ex As Exception
-                MsgBox(ex.Message, "Prime", MessageBoxStyle.OkOnlyWithError, MessageBoxButtonStyle.OkOnly, Nothing, "")
+                MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OkOnly, Nothing, "")
             End Try
         End Sub
 

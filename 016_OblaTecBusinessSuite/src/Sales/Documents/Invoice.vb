@@ -235,7 +235,7 @@ Namespace Sales.Documents
         Next
 
         msg = String.Format(GetCaptionByKey("InvoiceHasDeliveryNote"), msg)
-        MsgBox(msg, "Prime", MessageBoxStyle.Stop, MessageBoxButtonStyle.Ok, Nothing, "")
+        MsgBox(msg, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
       Else
         ' An invoice still in process is switched to delivering and saved before the packing
         ' wizard opens.
@@ -328,7 +328,7 @@ Namespace Sales.Documents
         ' compared with NULL is not true in SQL, so such lines are always counted as unpacked.
         builder.Append(" OR deliveryNoteLines.SalesDocumentItem_SourceOffer_SalesDocumentItem_ID = invoiceLines.SalesDocumentItem_SourceOffer_SalesDocumentItem_ID)")
         If CInt(GetSQLValue(builder.ToString())) > 0 Then
-          MsgBox("InvoiceWithoutRelationsShouldBePackedOnPos", "Prime", MessageBoxStyle.Stop, MessageBoxButtonStyle.Ok, Nothing, "")
+          MsgBox("InvoiceWithoutRelationsShouldBePackedOnPos", "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
           ' Throwing after the message stops the status change, so SetStatusSentToDebtor below is
           ' not reached.
           Throw New BW2CancelledException("InvoiceWithoutRelationsShouldBePackedOnPos", Nothing)
@@ -515,7 +515,7 @@ Namespace Sales.Documents
       ' the message key to this check alone.
       If Properties("SalesDocument_Date").HasChanged Then
         dbs.AddMark("InvoiceDateInClosedBookingPeriod")
-        dbs.AddCheck(CheckType.NonEmptyResultSet, ReplaceSQL("[{SQLTemplate.FinancialDocuments.SelectOpeningDocumentsWithClosedPeriod(FDCompany=" & CompanyID & ", FDDate=" & BusinessProperty.GetTimeStamp(DocumentDate, DateFormat.ShortDate) & ")}]", True, Nothing, False))
+        dbs.AddCheck(CheckType.Empty, ReplaceSQL("[{SQLTemplate.FinancialDocuments.SelectOpeningDocumentsWithClosedPeriod(FDCompany=" & CompanyID & ", FDDate=" & BusinessProperty.GetTimeStamp(DocumentDate, DateFormat.ShortDate) & ")}]", True, Nothing, False))
         dbs.AddMark("")
       End If
     End Sub

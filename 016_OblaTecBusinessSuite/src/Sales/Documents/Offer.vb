@@ -19,7 +19,7 @@ Namespace Sales.Documents
 
 #Region "Methods : Public"
 
-		<CallableAction(CallableActionMode.OnlineEdit)>
+		<CallableAction(CallableActionMode.OpenForWrite)>
 		Public Sub ProcessToOrder()
 			Dim item As BusinessItem = CreateItem("29b11560-0e7d-4f9d-a053-eee9aef9083f", False)
 
@@ -33,7 +33,7 @@ Namespace Sales.Documents
 			item.Show()
 		End Sub
 
-		<CallableAction(CallableActionMode.OnlineEdit)>
+		<CallableAction(CallableActionMode.OpenForWrite)>
 		Public Sub ProcessToRentalNote()
 			Dim query As String =
 					$"SELECT SalesDocumentItem_ProductVariant_ID
@@ -68,7 +68,7 @@ AND EXISTS (
 			item.Show()
 		End Sub
 
-		<CallableAction(CallableActionMode.OnlineEdit)>
+		<CallableAction(CallableActionMode.OpenForWrite)>
 		Public Sub ProcessToInvoice()
 			' Lists the numbers of documents of either object type whose lines came from this
 			' offer's lines. Documents in the status that GenerateRequisitionNotes reads as
@@ -94,7 +94,7 @@ AND EXISTS (
 				' text is thrown, so the caller sees a cancellation instead of silently getting no
 				' document.
 				If Portal.Application.Interactive Then
-					MsgBox(message, "Prime", MessageBoxStyle.msgInformation, MessageBoxButtonStyle.msgOK, Nothing, "")
+					MsgBox(message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				Else
 					Throw New BW2CancelledException(message, Nothing)
 				End If
@@ -113,7 +113,7 @@ AND EXISTS (
 			item.Show()
 		End Sub
 
-		<CallableAction(CallableActionMode.OnlineEdit)>
+		<CallableAction(CallableActionMode.OpenForWrite)>
 		Public Sub ProcessToDeliveryNote()
 			' Same check as ProcessToInvoice but for the first object type only, so existing
 			' delivery notes do not block another one.
@@ -133,7 +133,7 @@ AND EXISTS (
 
 				message = String.Format(GetCaptionByKey("SalesOfferCannotBeProcessedToDeliveryNotedDueToDependencies"), message)
 				If Portal.Application.Interactive Then
-					MsgBox(message, "Prime", MessageBoxStyle.msgInformation, MessageBoxButtonStyle.msgOK, Nothing, "")
+					MsgBox(message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				Else
 					Throw New BW2CancelledException(message, Nothing)
 				End If
@@ -154,7 +154,7 @@ AND EXISTS (
 
 #Region "Methods : Public Shared"
 
-		<CallableAction(CallableActionMode.OnlineEdit Or CallableActionMode.Planning)>
+		<CallableAction(CallableActionMode.OpenForWrite Or CallableActionMode.SharedAction)>
 		Public Shared Sub GenerateRequisitionNotes(ByVal aci As ActionCallerInfo)
 			' An empty selection returns without a message.
 			If aci.RelatedItemIDRange.Length <= 0 Then Return
@@ -175,7 +175,7 @@ AND EXISTS (
 			Query &= "  (SELECT SalesDocumentItem_ID FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID IN (" & TextConverter.Join(aci.RelatedItemIDRange, ",") & ")))"
 			Query &= ")"
 			If CInt(Portal.CurrentInstance.GetSQLValue(Query)) > 0 Then
-				Portal.CurrentInstance.Application.StartItem.MsgBox("GeneratePurchaseOrder_PurchaseOrdersExist", "GeneratePurchaseOrder_PurchaseOrdersExistTitle", MessageBoxStyle.msgInformation, MessageBoxButtonStyle.msgOK, Nothing, "")
+				Portal.CurrentInstance.Application.StartItem.MsgBox("GeneratePurchaseOrder_PurchaseOrdersExist", "GeneratePurchaseOrder_PurchaseOrdersExistTitle", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				Return
 			End If
 
@@ -186,7 +186,7 @@ AND EXISTS (
 
 			If salesDocumentIdsToIgnore.Count > 0 Then
 				Dim message As String = String.Format(Portal.CurrentInstance.Application.StartItem.GetCaptionByKey("GenerateRequisitionNotes_ExistingOrder"), TextConverter.Join(salesDocumentIdsToIgnore.ToArray(), ", "))
-				Portal.CurrentInstance.Application.StartItem.MsgBox(message, "GenerateRequisitionNotes", MessageBoxStyle.msgInformation, MessageBoxButtonStyle.msgOK, Nothing, "")
+				Portal.CurrentInstance.Application.StartItem.MsgBox(message, "GenerateRequisitionNotes", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			End If
 
 			SalesDocumentHelper.GenerateRequisitionNotes(generateOffers.ToArray())
@@ -221,7 +221,7 @@ AND EXISTS (
 #End Region
 
 
-		<CallableAction(CallableActionMode.OnlineEdit)>
+		<CallableAction(CallableActionMode.OpenForWrite)>
 		Public Sub GeneratePurchaseOrder()
 			Dim demandStatusFilled As Long = Portal.CurrentInstance.GetItemIDbyGUID("6c90012a-72b5-49f7-a846-216ab5aea962")
 			' Any demand item not in the filled status, for this offer or for documents derived
@@ -236,7 +236,7 @@ AND EXISTS (
 			Query &= " (SELECT SalesDocumentItem_ID FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID = " & ID & "))"
 			Query &= " )"
 			If CInt(GetSQLValue(Query)) > 0 Then
-				MsgBox("GeneratePurchaseOrder_ReqNotesExist", "GeneratePurchaseOrder_ReqNotesExistTitle", MessageBoxStyle.msgInformation, MessageBoxButtonStyle.msgOK, Nothing, "")
+				MsgBox("GeneratePurchaseOrder_ReqNotesExist", "GeneratePurchaseOrder_ReqNotesExistTitle", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				Return
 			End If
 
@@ -247,7 +247,7 @@ AND EXISTS (
 
 			If salesDocumentIdsToIgnore.Count > 0 Then
 				Dim message As String = String.Format(Portal.CurrentInstance.Application.StartItem.GetCaptionByKey("GeneratePurchaseOrder_ExistingOrder"), TextConverter.Join(salesDocumentIdsToIgnore.ToArray(), ", "))
-				Portal.CurrentInstance.Application.StartItem.MsgBox(message, "GeneratePurchaseOrder", MessageBoxStyle.msgInformation, MessageBoxButtonStyle.msgOK, Nothing, "")
+				Portal.CurrentInstance.Application.StartItem.MsgBox(message, "GeneratePurchaseOrder", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			End If
 
 			' The input holds only this offer's ID, so generateOffers has at most one entry. The
@@ -264,7 +264,7 @@ AND EXISTS (
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.OnlineEdit)>
+		<CallableAction(CallableActionMode.OpenForWrite)>
 		Public Sub GenerateSupportRequest()
 			If Not Constants.CustomerServices.Registry.EnableItemsForServiceOrder.Value Then
 				Throw New Nortavex.LocalizableException("GenerateSupportRequest_CaseItemsDisabled", "Can not transfer the selected quote to a support request because support request items are disabled")
@@ -387,7 +387,7 @@ AND EXISTS (
 						dbs.AddIf(DBCondition.NE, "OpportunityOffers")
 						dbs.AddSQL("UPDATE terpSalesDocuments SET SalesDocument_Offer_BudgetRelevant = 0" &
 						" WHERE SalesDocument_ID = [{ForEach.ResultSet.OpportunityOffers.SalesDocument_ID}]")
-						Portal.CurrentInstance.PostServerEvent(dbs, ServerEventEnum.RecalcBudget, "[{ForEach.ResultSet.OpportunityOffers.SalesDocument_ID}]", "[{ForEachOther.SalesDocument_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
+						Portal.CurrentInstance.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.OpportunityOffers.SalesDocument_ID}]", "[{ForEachOther.SalesDocument_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
 						dbs.AddEndIf()
 					End If
 				End If

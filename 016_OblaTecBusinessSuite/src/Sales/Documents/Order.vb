@@ -116,7 +116,7 @@ AND NOT EXISTS (
     ''' <summary>
     ''' Only the transfer form is opened and filled here. The order itself is not saved or changed.
     ''' </summary>
-    <BusinessObjects.CallableAction(CallableActionMode.Exclusive)>
+    <BusinessObjects.CallableAction(CallableActionMode.None)>
     Public Sub ProcessToDeliveryNote()
       Dim item = CreateItem(Constants.Sales.Objects.TransferToDeliveryNote.Guid, False)
       item.Properties("Runtime_Source_Item_ID").Value = ID
@@ -127,7 +127,7 @@ AND NOT EXISTS (
       item.Show()
     End Sub
 
-    <BusinessObjects.CallableAction(CallableActionMode.Exclusive)>
+    <BusinessObjects.CallableAction(CallableActionMode.None)>
     Public Sub ProcessToInvoice()
       Dim item = CreateItem(Constants.Sales.Objects.TransferToInvoice.Guid, False)
       item.Properties("Runtime_Source_Item_ID").Value = ID
@@ -138,7 +138,7 @@ AND NOT EXISTS (
       item.Show()
     End Sub
 
-    <BusinessObjects.CallableAction(CallableActionMode.GroupAction)>
+    <BusinessObjects.CallableAction(CallableActionMode.SharedAction)>
     Public Shared Sub GenerateRequisitionNotes(aci As ActionCallerInfo)
       ' An empty selection does nothing and shows no message.
       If aci.RelatedItemIDRange.Length <= 0 Then Return
@@ -160,7 +160,7 @@ AND NOT EXISTS (
       ' those orders came from, stops the action for the whole selection.
       If CInt(Portal.CurrentInstance.GetSQLValue(sqlWithPODoc)) > 0 Then
         'Purchase Requisition Note already in use, or linked Purchase Orders already created
-        Portal.CurrentInstance.Application.StartItem.MsgBox("GeneratePurchaseOrder_PurchaseOrdersExist", "GeneratePurchaseOrder_PurchaseOrdersExistTitle", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+        Portal.CurrentInstance.Application.StartItem.MsgBox("GeneratePurchaseOrder_PurchaseOrdersExist", "GeneratePurchaseOrder_PurchaseOrdersExistTitle", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
         Return
       End If
 
@@ -188,13 +188,13 @@ AND NOT EXISTS (
       Dim numbersToIgnore As List(Of Long) = SalesDocumentHelper.GetSalesDocumentNumbersToIgnore(aci.RelatedItemIDRange, newSalesOrderIds)
       If numbersToIgnore.Count > 0 Then
         Dim warningMessage As String = String.Format(Portal.CurrentInstance.Application.StartItem.GetCaptionByKey("GenerateRequisitionNotes_RelatedRequisitionNotesFromOffer"), TextConverter.Join(numbersToIgnore.ToArray(), ", "))
-        Portal.CurrentInstance.Application.StartItem.MsgBox(warningMessage, "GenerateRequisitionNotes", Forms.MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+        Portal.CurrentInstance.Application.StartItem.MsgBox(warningMessage, "GenerateRequisitionNotes", Forms.MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
       End If
 
       SalesDocumentHelper.GenerateRequisitionNotes(newSalesOrderIds.ToArray())
     End Sub
 
-    <BusinessObjects.CallableAction(CallableActionMode.Exclusive)>
+    <BusinessObjects.CallableAction(CallableActionMode.None)>
     Public Sub GeneratePurchaseOrder()
 
       ' Purchase orders are refused while demands outside the deleted status exist for this order
@@ -211,7 +211,7 @@ AND NOT EXISTS (
       sqlWithReq &= ")"
       If CInt(GetSQLValue(sqlWithReq)) > 0 Then
         'Purchase Requisition Note already exists, cannot recreate
-        MsgBox("GeneratePurchaseOrder_ReqNotesExist", "GeneratePurchaseOrder_ReqNotesExistTitle", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+        MsgBox("GeneratePurchaseOrder_ReqNotesExist", "GeneratePurchaseOrder_ReqNotesExistTitle", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
         Return
       End If
 
@@ -232,7 +232,7 @@ AND NOT EXISTS (
         ' When the helper returns no numbers, the method ends with no message and no wizard.
         If numbersToIgnore.Count > 0 Then
           Dim warningMessage As String = String.Format(Portal.CurrentInstance.Application.StartItem.GetCaptionByKey("GeneratePurchaseOrder_RelatedPurchaseOrderFromOffer"), TextConverter.Join(numbersToIgnore.ToArray(), ", "))
-          Portal.CurrentInstance.Application.StartItem.MsgBox(warningMessage, "GeneratePurchaseOrder", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+          Portal.CurrentInstance.Application.StartItem.MsgBox(warningMessage, "GeneratePurchaseOrder", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
           Return
         End If
       Else
@@ -247,14 +247,14 @@ AND NOT EXISTS (
       End If
     End Sub
 
-    <BusinessObjects.CallableAction(CallableActionMode.Exclusive)>
+    <BusinessObjects.CallableAction(CallableActionMode.None)>
     Public Sub GenerateAssemblingOrders()
       Dim item = Portal.CurrentInstance.CreateItem("6299ae0c-3334-4f9b-a01d-206bb186cc23", False)
       item.Properties("Runtime_SalesDocument_ID").Value = ID
       item.ShowDialog()
     End Sub
 
-    <BusinessObjects.CallableAction(CallableActionMode.Exclusive Or CallableActionMode.SelectLines)>
+    <BusinessObjects.CallableAction(CallableActionMode.None Or CallableActionMode.None)>
     Public Sub SetInProcess()
       If Constants.Sales.Registry.DeliveryNoteWithDependenciesRestrictionsSetting.Value Then
 
@@ -296,7 +296,7 @@ AND NOT EXISTS (
       Save()
     End Sub
 
-    <BusinessObjects.CallableAction(CallableActionMode.Exclusive Or CallableActionMode.SelectLines)>
+    <BusinessObjects.CallableAction(CallableActionMode.None Or CallableActionMode.None)>
     Public Sub SetReleased()
       Properties("SalesDocument_Edit_Status_Dimension_ID").ManagedValue = DocumentEditStatus.ID.Released
       SetReadOnly()

@@ -15,7 +15,7 @@ Public Class OverviewSalesDocumentItems
         ' reached from the menu by anyone else.
         If Portal.User.IsInRole("819a0c28-d301-4ba4-a4cd-eb82ff23618a") Then
             Menus.Add("ChangeTaxCode", "ChangeTaxCode", "AdmTaxcode", "")
-            AddMenuItemController("ChangeTaxCode", "TreeGridSearchResult", "Custom", MenuItemControllerType.Custom)
+            AddMenuItemController("ChangeTaxCode", "TreeGridSearchResult", "Custom", MenuItemControllerType.ContextMenu)
         End If
 
     End Sub
@@ -40,7 +40,7 @@ Public Class OverviewSalesDocumentItems
 
             ' A row without a document ID opens nothing.
             If salesDocumentId <> 0 Then
-                Dim bi As BusinessItem = Portal.OpenItem(salesDocumentId, salesDocumentBOID, BusinessItem.OpenStyle.Edition)
+                Dim bi As BusinessItem = Portal.OpenItem(salesDocumentId, salesDocumentBOID, BusinessItem.OpenStyle.OpenForWrite)
                 bi.Show()
                 ' Selecting the line in the document's item grid is best effort; any failure is
                 ' swallowed so the line itself still opens below.
@@ -50,7 +50,7 @@ Public Class OverviewSalesDocumentItems
                     actualItemTG.Refresh()
                 Catch
                 End Try
-                Dim detailBi As BusinessItem = bi.OpenItem(salesDocumentItemId, salesDocumentItemBOID, BusinessItem.OpenStyle.Edition)
+                Dim detailBi As BusinessItem = bi.OpenItem(salesDocumentItemId, salesDocumentItemBOID, BusinessItem.OpenStyle.OpenForWrite)
                 detailBi.Show()
             End If
             Return
@@ -139,10 +139,10 @@ Public Class OverviewSalesDocumentItems
                         'close/save previous sales document:
                         If Not salesDocument Is Nothing Then salesDocument.Close()
                         'start a new one:
-                        salesDocument = Portal.CurrentInstance.OpenItem(salesDocumentId, BusinessItem.OpenStyle.Edition, Nothing)
+                        salesDocument = Portal.CurrentInstance.OpenItem(salesDocumentId, BusinessItem.OpenStyle.OpenForWrite, Nothing)
                     End If
 
-                    Dim line As BusinessItem = salesDocument.OpenItem(salesDocumentItemId, BusinessItem.OpenStyle.Edition, Nothing)
+                    Dim line As BusinessItem = salesDocument.OpenItem(salesDocumentItemId, BusinessItem.OpenStyle.OpenForWrite, Nothing)
                     Try
                         line.Properties("SalesDocumentItem_Taxcode_ID").Value = selectedTaxcodeId
                         line.SaveAndClose()
@@ -160,7 +160,7 @@ Public Class OverviewSalesDocumentItems
             message = GetCaptionByKey("ChangeLineTaxCodeFailed")
             ' {0} document number, {1} document ID, {2} line ID, {3} exception text.
             message = String.Format(message, salesDocumentNumber, salesDocumentId, salesDocumentItemId, exc.Message)
-            MsgBox(message, "Error", MessageBoxStyle.Error, MessageBoxButtonStyle.OK, Nothing, "")
+            MsgBox(message, "Error", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Portal.Trace.Log(exc, message, Me)
         Finally
             Application.EndHourglass()

@@ -30,8 +30,8 @@ Namespace Sales.Documents
 
 			' Runtime_Target_NodeOrder is the node order after which the added lines are placed;
 			' Runtime_Target_Number is used only in the caption.
-			Me.Properties.Add("Runtime_Target_NodeOrder", BusinessProperty.BusinessPropertyDataTypeEnum.SmallIntegerNumber)
-			Me.Properties.Add("Runtime_Target_Number", BusinessProperty.BusinessPropertyDataTypeEnum.Text)
+			Me.Properties.Add("Runtime_Target_NodeOrder", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
+			Me.Properties.Add("Runtime_Target_Number", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
 
 			Dim boi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(BusinessLogic.Constants.Sales.Objects.DeliveryNote.Guid)
 			Me.Menus.Item("SaveDocumentItems").CurrentCaption = MyBase.GetCaptionByKey("TransferToDeliveryNote")
@@ -47,7 +47,7 @@ Namespace Sales.Documents
 			If targetDocument.IsClosed Then
 				Try
 					' open the document with the same id as local targetDocument object
-					targetDocument = DirectCast(OpenItem(targetDocument.ID, BusinessItem.OpenStyle.OpenForEditWithoutLock, Nothing), SalesPurchaseBase.Documents.DocumentBase)
+					targetDocument = DirectCast(OpenItem(targetDocument.ID, BusinessItem.OpenStyle.OpenForWrite, Nothing), SalesPurchaseBase.Documents.DocumentBase)
 					MyBase.ProcessTo(documentGuid)
 				Finally
 					If targetDocument IsNot Nothing AndAlso Not targetDocument.IsClosed Then
@@ -56,7 +56,7 @@ Namespace Sales.Documents
 				End Try
 
 				' reopen document and show it
-				targetDocument = DirectCast(OpenItem(targetDocument.ID, BusinessItem.OpenStyle.OpenForEditWithoutLock, Nothing), SalesPurchaseBase.Documents.DocumentBase)
+				targetDocument = DirectCast(OpenItem(targetDocument.ID, BusinessItem.OpenStyle.OpenForWrite, Nothing), SalesPurchaseBase.Documents.DocumentBase)
 				targetDocument.Show()
 			Else
 				MyBase.ProcessTo(documentGuid)
@@ -148,22 +148,22 @@ Namespace Sales.Documents
 
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
-			Me.Properties.Add("Runtime_RentalObject_ProductVariant_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LargeIntegerNumber)
+			Me.Properties.Add("Runtime_RentalObject_ProductVariant_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
 
-			Dim prop As BusinessProperty = Me.Properties.Add("Runtime_RentalObject_ID", BusinessProperty.BusinessPropertyDataTypeEnum.LargeIntegerNumber)
+			Dim prop As BusinessProperty = Me.Properties.Add("Runtime_RentalObject_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
 			prop.BrowseGUID = BusinessLogic.Constants.CustomerServices.Objects.RentalObject.Guid
 			' Limits the selectable rental objects by the variant held in
 			' Runtime_RentalObject_ProductVariant_ID, so that property is read when browsing.
 			prop.UserValidationRuleSQL = "RentalObject_ProductVariant_ID = 0[{Runtime_RentalObject_ProductVariant_ID}]"
 			prop.RequiresValue = True
 
-			Dim propStartDate As BusinessProperty = Me.Properties.Add("Runtime_RentalDocument_DateStart", BusinessProperty.BusinessPropertyDataTypeEnum.TimeStamp)
+			Dim propStartDate As BusinessProperty = Me.Properties.Add("Runtime_RentalDocument_DateStart", BusinessProperty.BusinessPropertyDataTypeEnum.tDate)
 			propStartDate.RequiresValue = True
 			' Both dates default to today; the end date is not checked against the start date
 			' here.
 			propStartDate.Value = Date.Today
 
-			Dim propEndDate As BusinessProperty = Me.Properties.Add("Runtime_RentalDocument_DateEnd", BusinessProperty.BusinessPropertyDataTypeEnum.TimeStamp)
+			Dim propEndDate As BusinessProperty = Me.Properties.Add("Runtime_RentalDocument_DateEnd", BusinessProperty.BusinessPropertyDataTypeEnum.tDate)
 			propEndDate.RequiresValue = True
 			propEndDate.Value = Date.Today
 		End Sub

@@ -84,7 +84,7 @@ Namespace Sales.Documents
             For Each bp As BusinessProperty In bi.Properties.GetProperties
                 ' Only multilingual strings with no special content type are rewritten. Every
                 ' other property is left untouched.
-                If bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.StringML AndAlso bp.ContentType = Infos.PropertyInfo.ContentType.None Then
+                If bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tString AndAlso bp.ContentType = Infos.PropertyInfo.ContentType.ctNormal Then
                     bp.ManagedValue = ReplaceAboPeriodPlaceholders(CStr(bp.Value))
                 End If
             Next
@@ -93,7 +93,7 @@ Namespace Sales.Documents
         Public Sub ReplaceAboPeriod(ByVal t As Table)
             For columnCounter = 0 To t.Columns.Count - 1
                 ' Only StringML columns are rewritten, and every row of each such column.
-                If t.Columns.Column(columnCounter).DataType = BW2Global.DataTypeEnum.StringML Then
+                If t.Columns.Column(columnCounter).DataType = BW2Global.DataTypeEnum.tString Then
                     For rowcounter = 0 To t.RowCount - 1
                         t.SetValue(rowcounter, columnCounter, ReplaceAboPeriodPlaceholders(CStr(t.GetValue(rowcounter, columnCounter))))
                     Next

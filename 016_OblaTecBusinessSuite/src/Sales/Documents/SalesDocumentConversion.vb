@@ -327,7 +327,7 @@ Public Class SalesDocumentConversion
 		' AddMark("") after each check stops the label from applying to later statements in the
 		' script.
 		dbs.AddMark("TargetDocumentShouldIncludeFixDiscountLinesOnce")
-		dbs.AddCheck(CheckType.NotEmpty, sql.ToString())
+		dbs.AddCheck(CheckType.NonEmpty, sql.ToString())
 		dbs.AddMark("")
 
 		' Finds invoice lines made directly from this source's lines, with no delivery note in
@@ -342,7 +342,7 @@ Public Class SalesDocumentConversion
 		sql.Append(" AND invoiceLines.SalesDocumentItem_Delivered_Quantity > 0")
 
 		dbs.AddMark("DeliveryNoteCannotBeCreatedDueToPackedInvoice")
-		dbs.AddCheck(CheckType.NotEmpty, sql.ToString())
+		dbs.AddCheck(CheckType.NonEmpty, sql.ToString())
 		dbs.AddMark("")
 	End Sub
 
@@ -367,7 +367,7 @@ Public Class SalesDocumentConversion
 		sql.Append(")")
 
 		dbs.AddMark("TargetDocumentShouldIncludeFixDiscountLinesOnce")
-		dbs.AddCheck(CheckType.NotEmpty, sql.ToString())
+		dbs.AddCheck(CheckType.NonEmpty, sql.ToString())
 		dbs.AddMark("")
 
 		sql.Clear()
@@ -394,7 +394,7 @@ Public Class SalesDocumentConversion
 			sql.Append(" AND invoices.SalesDocument_BOID = ").Append(portal.GetItemIDbyGUID("7265cc81-e817-4790-a3eb-3a7a048498ce"))
 			sql.Append(" AND orders.SalesDocument_BOID = ").Append(portal.GetItemIDbyGUID("1acef6e3-dc4c-4fc3-8789-a2896089b74d"))
 
-			dbs.AddCheck(CheckType.NotEmpty, sql.ToString())
+			dbs.AddCheck(CheckType.NonEmpty, sql.ToString())
 			dbs.AddMark("")
 
 			' Only a null status is set, so a delivery note that already has an invoice status
@@ -423,7 +423,7 @@ Public Class SalesDocumentConversion
 			sql.Append(" AND invoices.SalesDocument_BOID = ").Append(portal.GetItemIDbyGUID("7265cc81-e817-4790-a3eb-3a7a048498ce"))
 			sql.Append(" AND deliveryNotes.SalesDocument_BOID = ").Append(portal.GetItemIDbyGUID("4bf5a123-8cee-46fa-b135-6c2ea558c3fc"))
 
-			dbs.AddCheck(CheckType.NotEmpty, sql.ToString())
+			dbs.AddCheck(CheckType.NonEmpty, sql.ToString())
 			dbs.AddMark("")
 
 		End If

@@ -103,7 +103,7 @@ Namespace Sales.Documents
                         dbs.AddSelect("DeletedReqNoteIds", sSQL)
                         dbs.AddDeleteItemsUnchecked(sSQL, Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64"))
                         'post Server Event Type: Deleted Sales Document Item (OverwriteProposal - ServerEventEnum = 12)
-                        Portal.CurrentInstance.PostServerEvent(dbs, BW2Global.ServerEventEnum.ProductsVariantsPurchaseRequisitionDeleted, "[{ForEach.ResultSet.DeletedReqNoteIds.ProductVariantDemandItem_ID}]", CStr(Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64")), Long.MaxValue, Long.MaxValue, "", "")
+                        Portal.CurrentInstance.PostServerEvent(dbs, BW2Global.ServerEventEnum.DeleteEvent, "[{ForEach.ResultSet.DeletedReqNoteIds.ProductVariantDemandItem_ID}]", CStr(Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64")), Long.MaxValue, Long.MaxValue, "", "")
                     End If
 
                     Dim type_standard As Long = Portal.CurrentInstance.GetItemIDbyGUID("c22dda28-48c6-416e-bbed-570ab5c0fe2f")
@@ -138,7 +138,7 @@ Namespace Sales.Documents
                     dbs.Execute()
                 End Using
             Else
-                Portal.CurrentInstance.Application.StartItem.MsgBox("GenerateRequisitionNotes_NothingToGenerate", "", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                Portal.CurrentInstance.Application.StartItem.MsgBox("GenerateRequisitionNotes_NothingToGenerate", "", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
             End If
 
         End Sub

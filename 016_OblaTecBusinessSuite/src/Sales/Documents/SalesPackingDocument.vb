@@ -48,7 +48,7 @@ Namespace Sales.Documents
         ''' </remarks>
         Public Sub New(ByVal salesDocumentId As Long, ByVal salesDocumentItemIds As IEnumerable(Of Long))
             m_OwnsDocument = True
-            m_biSalesDocument = Portal.CurrentInstance.OpenItem(salesDocumentId, BusinessItem.OpenStyle.DefaultUI, Nothing)
+            m_biSalesDocument = Portal.CurrentInstance.OpenItem(salesDocumentId, BusinessItem.OpenStyle.Normal, Nothing)
             ' If loading fails, the document opened here is closed before rethrowing, so a failed
             ' construction never leaves it open.
             Try
@@ -155,7 +155,7 @@ Namespace Sales.Documents
 
                 ' Opened as a product line under the given document. The check below rejects items
                 ' belonging to another document.
-                m_biSalesDocumentItem = biSalesDocument.OpenItem(salesDocumentItemId, Nortavex.Business.Constants.Sales.Objects.ProductLine.Id, BusinessItem.OpenStyle.DefaultUI)
+                m_biSalesDocumentItem = biSalesDocument.OpenItem(salesDocumentItemId, Nortavex.Business.Constants.Sales.Objects.ProductLine.Id, BusinessItem.OpenStyle.Normal)
                 Dim salesDocumentId = CLng(m_biSalesDocumentItem.Properties("SalesDocumentItem_SalesDocument_ID").Value)
                 If salesDocumentId <> biSalesDocument.ID Then
                     Throw New InvalidOperationException(String.Format("Wrong document id in sales document item. Item id {0}, expected document id: {1}, actual document id: {2}", salesDocumentItemId, biSalesDocument.ID, salesDocumentId))

@@ -23,10 +23,10 @@ Namespace SalesPurchaseBase.Documents
             Me.Menus.Add("Close", "Close", "", "")
 
             ' Note: the property names are standard and should be used in this kind of forms
-            Me.Properties.Add("Runtime_Account_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_Project_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_Account_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_Project_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             ' The product field is the only required one and uses its own browse lookup.
-            With Me.Properties.Add("Runtime_Product_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
+            With Me.Properties.Add("Runtime_Product_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
                 .BrowseGUID = "911abd4b-1aef-4adc-946a-ce0ad6e44b18"
                 .RequiresValue = True
             End With

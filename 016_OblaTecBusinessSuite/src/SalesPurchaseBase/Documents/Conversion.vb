@@ -93,10 +93,10 @@ Public MustInherit Class Conversion
             ' Only managed header properties of a known data type are copied.
             If sourceProperty.IsManaged _
                 AndAlso sourceProperty.Name.StartsWith(Prefix & "Document_") _
-                AndAlso sourceProperty.DataType <> BusinessProperty.BusinessPropertyDataTypeEnum.Unknown Then
+                AndAlso sourceProperty.DataType <> BusinessProperty.BusinessPropertyDataTypeEnum.tNone Then
 
                 'Nummer nicht übertragen !
-                If sourceProperty.Name = Prefix & "Document_Number" AndAlso sourceProperty.ContentType = PropertyInfo.ContentType.AutoIncrement Then
+                If sourceProperty.Name = Prefix & "Document_Number" AndAlso sourceProperty.ContentType = PropertyInfo.ContentType.ctManagedValue Then
                     Continue For
                 End If
 
@@ -149,7 +149,7 @@ Public MustInherit Class Conversion
         Dim counter As Integer
         For Each originalDocumentId In originalDocumentIds
 
-            Dim sbi As DocumentBase = CType(Me.portal.OpenItem(originalDocumentId, BusinessObjects.BusinessItem.OpenStyle.OpenForReadOnly), DocumentBase)
+            Dim sbi As DocumentBase = CType(Me.portal.OpenItem(originalDocumentId, BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly), DocumentBase)
             Dim documentNumber = 0
             Try
                 documentNumber = sbi.Properties(sbi.Prefix & "Document_Number").ValueAsInt32

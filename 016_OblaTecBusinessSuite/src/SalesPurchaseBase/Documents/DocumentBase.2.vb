@@ -121,7 +121,7 @@ Namespace SalesPurchaseBase.Documents
                         $"NOT EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = Account_ID AND ItemSecuritySetting_Related_Item_ID = {CLng(Me.Properties($"{m_Prefix}Document_Company_ID").Value)}) " &
                         $"AND EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = Account_ID AND ItemSecuritySetting_BOID = {Portal.GetItemIDbyGUID("cb143c50-ef3d-4b04-aafa-86d00e311519")})"
 
-          dbs.AddCheck(CheckType.SelectSql, sql)
+          dbs.AddCheck(CheckType.Empty, sql)
           dbs.AddMark("")
         End If
 
@@ -142,7 +142,7 @@ Namespace SalesPurchaseBase.Documents
             sql = "SELECT FinancialAccount_ID FROM terpFinancialAccounts WHERE " &
                           $"FinancialAccount_ID = {CLng(Me.Properties($"{m_Prefix}Document_FinancialAccount_ID").Value)} AND FinancialAccount_ItemSecurityActive = 1 AND " &
                           $"NOT EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = FinancialAccount_ID AND ItemSecuritySetting_Related_Item_ID = {CLng(Me.Properties($"{m_Prefix}Document_Company_ID").Value)})"
-            dbs.AddCheck(CheckType.SelectSql, sql)
+            dbs.AddCheck(CheckType.Empty, sql)
             dbs.AddMark("")
           End If
 
@@ -158,7 +158,7 @@ Namespace SalesPurchaseBase.Documents
               sql = "SELECT Taxcode_ID FROM terpTaxcodes WHERE " &
                             $"Taxcode_ID = {CLng(Me.Properties($"{m_Prefix}Document_Taxcode_ID").Value)} AND Taxcode_CompanyRelationFilterActive = 1 AND " &
                             $"NOT EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = Taxcode_ID AND ItemSecuritySetting_Related_Item_ID = {CLng(Me.Properties($"{m_Prefix}Document_Company_ID").Value)})"
-              dbs.AddCheck(CheckType.SelectSql, sql)
+              dbs.AddCheck(CheckType.Empty, sql)
               dbs.AddMark("")
             End If
           End If
@@ -176,7 +176,7 @@ Namespace SalesPurchaseBase.Documents
                                   $"EXISTS (SELECT 1 FROM terpFinancialAccounts WHERE FinancialAccount_ID = BankAccount_FinancialAccount_ID AND FinancialAccount_ItemSecurityActive = 1 AND " &
                                   $"NOT EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = FinancialAccount_ID AND ItemSecuritySetting_Related_Item_ID = {CLng(Me.Properties($"{m_Prefix}Document_Company_ID").Value)})))"
 
-              dbs.AddCheck(CheckType.SelectSql, sql)
+              dbs.AddCheck(CheckType.Empty, sql)
               dbs.AddMark("")
             End If
           End If
@@ -199,7 +199,7 @@ Namespace SalesPurchaseBase.Documents
             ' non-NULL company or site are returned.
             sql = "SELECT CostUnit_ID FROM terpCostUnits WHERE " &
                           $"CostUnit_ID = {CLng(Me.Properties($"{m_Prefix}Document_CostUnit_ID").Value)} AND (CostUnit_Company_ID <> {CLng(Me.Properties($"{m_Prefix}Document_Company_ID").Value)} OR CostUnit_CompanySite_ID <> {CLng(Me.Properties($"{m_Prefix}Document_CompanySite_ID").Value)})"
-            dbs.AddCheck(CheckType.SelectSql, sql)
+            dbs.AddCheck(CheckType.Empty, sql)
             dbs.AddMark("")
           End If
         End If
@@ -224,7 +224,7 @@ Namespace SalesPurchaseBase.Documents
 
             For i As Integer = 0 To tblItems.RowCount - 1
               ' Throws InvalidCastException if the opened item is not a DocumentItemBase.
-              Dim itm As Items.DocumentItemBase = DirectCast(Me.OpenItem(tblItems.GetValueAsInt64(i, $"{Me.Prefix}DocumentItem_ID"), BusinessItem.OpenStyle.AsEmpty, Nothing), Items.DocumentItemBase)
+              Dim itm As Items.DocumentItemBase = DirectCast(Me.OpenItem(tblItems.GetValueAsInt64(i, $"{Me.Prefix}DocumentItem_ID"), BusinessItem.OpenStyle.Normal, Nothing), Items.DocumentItemBase)
               itm.UpdateCurrencyAmounts()
               ' Keeps each item save from recomputing the document totals. RefreshAmounts below
               ' recomputes them once, after all items are queued.

@@ -242,7 +242,7 @@ Namespace SalesPurchaseBase.Documents
               ' the user may open it, and then the selection is cleared. A hidden form keeps the
               ' bank account with an empty financial account.
               If Visible AndAlso Properties(Prefix & "DocumentItem_FinancialAccount_ID").IsEmpty Then
-                Select Case MsgBox("BankAccountIncomplete", "BankAccount_FinancialAccount_ID", MessageBoxStyle.YesNo, MessageBoxButtonStyle.FirstButton, Nothing, "")
+                Select Case MsgBox("BankAccountIncomplete", "BankAccount_FinancialAccount_ID", MessageBoxStyle.Question, MessageBoxButtonStyle.OKOnly, Nothing, "")
                   Case MessageBoxButton.Yes
                     OpenItem(CLng(sender.Value), OpenStyle.Normal, Nothing).Show()
                 End Select
@@ -280,7 +280,7 @@ Namespace SalesPurchaseBase.Documents
 
         Case Prefix & "Document_Number"
           ' Once a saved document has an auto number, its company can no longer be changed.
-          If Properties(Prefix & "Document_Number").ContentType = PropertyInfo.ContentType.AutoNumber AndAlso Not ID = 0 Then
+          If Properties(Prefix & "Document_Number").ContentType = PropertyInfo.ContentType.ctManagedValue AndAlso Not ID = 0 Then
 
             Properties(Prefix & "Document_Company_ID").ReadOnly = True
 

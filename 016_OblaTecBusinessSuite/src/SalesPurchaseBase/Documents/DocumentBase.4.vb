@@ -225,7 +225,7 @@ Namespace SalesPurchaseBase.Documents
 				OnDataException(ex)
 				Return False
 			Catch ex As Exception
-				MsgBox(GetCaptionByKey("BW2CouldNotSaveItem") + vbNewLine + ex.Message, "Prime", Forms.MessageBoxStyle.Critical, Forms.MessageBoxButtonStyle.OK, Nothing, "Cancel")
+				MsgBox(GetCaptionByKey("BW2CouldNotSaveItem") + vbNewLine + ex.Message, "Prime", Forms.MessageBoxStyle.Critical, Forms.MessageBoxButtonStyle.OKOnly, Nothing, "Cancel")
 				Return False
 			End Try
 			Return True
@@ -278,7 +278,7 @@ Namespace SalesPurchaseBase.Documents
 							dbs.AddSQL("UPDATE terpPurchaseDocuments SET PurchaseDocument_SalesDocument_ID=NULL WHERE PurchaseDocument_ID=" & cids(i))
 							' The etn array is indexed in step with cids. The link removal and the
 							' server event share one script, so both run in the same transaction.
-							Portal.PostServerEvent(dbs, ServerEventEnum.SapReleaseInvoice, cids(i), etn(i), Portal.User.ID, Long.MaxValue)
+							Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, cids(i), etn(i), Portal.User.ID, Long.MaxValue)
 						Next
 						dbs.Execute()
 					Catch ex As BW2Exception
@@ -382,7 +382,7 @@ Namespace SalesPurchaseBase.Documents
 			Return 0
 		End Function
 
-		<CallableAction(CallableActionMode.All)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub PrintDefaultReport()
 			Dim reportID As Long = GetDefaultReportID()
 			If reportID Then
@@ -392,7 +392,7 @@ Namespace SalesPurchaseBase.Documents
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.All)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub PreviewDefaultReport()
 			Dim reportID As Long = GetDefaultReportID()
 			If reportID Then
@@ -402,7 +402,7 @@ Namespace SalesPurchaseBase.Documents
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.All)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub ShowCopyDocumentsWizard()
 			Dim w As CopyDocumentsWizard = DirectCast(CreateItem("9424cb8c-85f0-4e53-b8b4-b9b4b8b899bd"), CopyDocumentsWizard)
 

@@ -110,7 +110,7 @@ Namespace SalesPurchaseBase.Documents
 
                 ' A saved document numbered from a dropdown number range keeps its company,
                 ' because SetAutoNumber draws the number with a filter on that company ID.
-                If Properties(m_Prefix & "Document_Number").ContentType = PropertyInfo.ContentType.EditDropDown AndAlso ID <> 0 Then
+                If Properties(m_Prefix & "Document_Number").ContentType = PropertyInfo.ContentType.ctManagedValue AndAlso ID <> 0 Then
                     CType(Properties(m_Prefix & "Document_Company_ID"), BusinessProperty).ReadOnly = True
                 End If
             End If
@@ -378,7 +378,7 @@ AND {4}DocumentItem_BOID IN ({5})", Prefix, Prefix, Prefix, ID, Prefix, String.J
                 Next
                 ' The lines are opened with an update lock and are released either by
                 ' SaveAndCloseItems or by CloseItems in the handler.
-                Dim itms() As BusinessItem = Portal.OpenItems(Me, ids, boids, BusinessItem.OpenStyle.LockForUpdate, Me)
+                Dim itms() As BusinessItem = Portal.OpenItems(Me, ids, boids, BusinessItem.OpenStyle.OpenForWrite, Me)
                 Try
                     For i As Integer = 0 To itms.GetUpperBound(0)
                         ' Every line's discount is overwritten with the header discount before its
@@ -464,7 +464,7 @@ AND {4}DocumentItem_BOID IN ({5})", Prefix, Prefix, Prefix, ID, Prefix, String.J
             If ID <> 0 Then Return
 
             With Properties($"{Prefix}Document_Number")
-                If .ContentType <> PropertyInfo.ContentType.EditDropDown Then Return
+                If .ContentType <> PropertyInfo.ContentType.ctManagedValue Then Return
 
                 ' Numberkreis immer für "EingebucheDocumente"
                 Dim companyID As Long = CLng(Properties($"{Prefix}Document_Company_ID").Value)

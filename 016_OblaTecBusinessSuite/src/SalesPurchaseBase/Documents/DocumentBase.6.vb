@@ -212,7 +212,7 @@ Namespace SalesPurchaseBase.Documents
 
                 ' Raises SalesCalculate once per group discount line, after its amounts are final.
                 Portal.CurrentInstance.PostServerEvent(
-                    dbs, ServerEventEnum.SalesCalculate, "[{ForEach.ResultSet.GroupDiscountLines.SalesDocumentItem_ID}]", "[{ForEachOther.SalesDocumentItem_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
+                    dbs, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.GroupDiscountLines.SalesDocumentItem_ID}]", "[{ForEachOther.SalesDocumentItem_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
                 dbs.AddEndIf()
 
                 dbs.AddIf(DBCondition.ConditionTrue, "ProductDiscountLines")
@@ -248,7 +248,7 @@ Namespace SalesPurchaseBase.Documents
                 dbs.AddSQL(sSQLStatement)
 
                 Portal.CurrentInstance.PostServerEvent(
-                    dbs, ServerEventEnum.SalesCalculate, "[{ForEach.ResultSet.ProductDiscountLines.SalesDocumentItem_ID}]", "[{ForEachOther.SalesDocumentItem_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
+                    dbs, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.ProductDiscountLines.SalesDocumentItem_ID}]", "[{ForEachOther.SalesDocumentItem_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
                 dbs.AddEndIf()
 
                 ' Runs after the group and product discounts, so its base already holds their
@@ -284,7 +284,7 @@ Namespace SalesPurchaseBase.Documents
                 dbs.AddSQL(sSQLStatement)
 
                 Portal.CurrentInstance.PostServerEvent(
-                    dbs, ServerEventEnum.SalesCalculate, "[{ResultSet.OrderDiscountLine.SalesDocumentItem_ID}]", "[{ResultSet.OrderDiscountLine.SalesDocumentItem_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
+                    dbs, ServerEventEnum.UpdateEvent, "[{ResultSet.OrderDiscountLine.SalesDocumentItem_ID}]", "[{ResultSet.OrderDiscountLine.SalesDocumentItem_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
                 dbs.AddEndIf()
             End If
 
@@ -388,7 +388,7 @@ Namespace SalesPurchaseBase.Documents
             ' Raised for the whole document after the totals and the extension hook, still inside
             ' the currency condition.
             dbs.Portal.PostServerEvent(dbs,
-                                       ServerEventEnum.SalesCalculate, DocumentIDSubquery, "", Long.MaxValue, Long.MaxValue, "", "")
+                                       ServerEventEnum.UpdateEvent, DocumentIDSubquery, "", Long.MaxValue, Long.MaxValue, "", "")
 
             dbs.AddEndIf()
         End Sub

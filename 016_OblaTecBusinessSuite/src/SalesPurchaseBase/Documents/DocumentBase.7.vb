@@ -69,7 +69,7 @@ Namespace SalesPurchaseBase.Documents
             ' The column is created before the first lookup or set below, because the root call
             ' may get a table that does not have it yet.
             If Not TargetTable.Columns.Exists("InheritedIncludeInSum") Then
-                TargetTable.Columns.Add("InheritedIncludeInSum", DataTypeEnum.Logical)
+                TargetTable.Columns.Add("InheritedIncludeInSum", DataTypeEnum.tBoolean)
             End If
 
             Dim pChildren As Long(), tempCodeIndex As Integer, tempBOID As Long
@@ -120,7 +120,7 @@ Namespace SalesPurchaseBase.Documents
             Return False
         End Function
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub AddDocumentItems()
             'Overwritten by offer and purchase order document items
         End Sub
@@ -129,7 +129,7 @@ Namespace SalesPurchaseBase.Documents
         '''     Opens a input box to allow the user to specify a global discount for the entire document.
         '''     The discount will be validated and set, but not stored at this time.
         ''' </summary>
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetGlobalDiscount()
             ' The discount is only set on the property here. Storing it is left to the normal
             ' save.
@@ -147,14 +147,14 @@ Namespace SalesPurchaseBase.Documents
                         ' field sets the discount to zero.
                         DiscountAmount = Nothing
                     ElseIf Not IsNumeric(Result) Then
-                        MsgBox("NotANumber", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.Ok, Nothing, "")
+                        MsgBox("NotANumber", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Exit Sub
                     Else
                         DiscountAmount = CType(Result, System.Decimal)
                         ' Accepted range is 0 to 100 inclusive. Values outside it leave the
                         ' property unchanged.
                         If DiscountAmount < Decimal.Zero OrElse DiscountAmount > 100 Then
-                            MsgBox("ValueOutOfRange", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.Ok, Nothing, "")
+                            MsgBox("ValueOutOfRange", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                             Exit Sub
                         End If
                     End If
@@ -166,7 +166,7 @@ Namespace SalesPurchaseBase.Documents
         ''' <summary>
         '''     Sets the edit status of the document to editing and saves it.
         ''' </summary>
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetEditStatus_Editing()
             ' The transfer is undone before the status changes. If that throws, nothing is set or
             ' saved.
@@ -179,14 +179,14 @@ Namespace SalesPurchaseBase.Documents
         ''' <summary>
         '''     Sets the edit status of the document to released and saves it.
         ''' </summary>
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetEditStatus_Released()
             Properties(Prefix + "Document_Edit_Status_Dimension_ID").ManagedValue = DocumentEditStatus.ID.Released
             SetReadOnly()
             Save()
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetEditStatus_Checking()
             Properties(Prefix + "Document_Edit_Status_Dimension_ID").ManagedValue = DocumentEditStatus.ID.Checking
             SetReadOnly()
@@ -196,14 +196,14 @@ Namespace SalesPurchaseBase.Documents
         ''' <summary>
         '''     Sets the edit status of the document to delivering and saves it.
         ''' </summary>
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetEditStatus_Delivering()
             Properties(Prefix + "Document_Edit_Status_Dimension_ID").ManagedValue = DocumentEditStatus.ID.Delivering
             SetReadOnly()
             Save()
         End Sub
 
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Sub SetEditStatus_Closed()
             ' Overridable hook that runs before the Closed status is set. An exception thrown in
             ' it prevents the status change.
@@ -216,7 +216,7 @@ Namespace SalesPurchaseBase.Documents
         ''' <summary>
         '''     Sets the edit status of the current document to closed (can be overridden for other closing logic).
         ''' </summary>
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub SetEditStatus_ManuallyClosed()
             Properties(Prefix + "Document_Edit_Status_Dimension_ID").ManagedValue = DocumentEditStatus.ID.ManuallyClosed
             SetReadOnly()
@@ -297,7 +297,7 @@ Namespace SalesPurchaseBase.Documents
                 ' the transfer without asking.
                 If Application.OnWinFormsUIThread Then
                     Dim msgBoxResult As MessageBoxButton = MsgBox("TransferredDocumentEditWarning", GetCurrentCaption(),
-                                                                  MessageBoxStyle.Warning, MessageBoxButtonStyle.YesNo, Nothing, "")
+                                                                  MessageBoxStyle.Exclamation, MessageBoxButtonStyle.YesNo, Nothing, "")
 
                     If msgBoxResult <> MessageBoxButton.Yes Then
                         Throw New BW2CancelledByUserException("User cancelled", Nothing)
@@ -328,7 +328,7 @@ Namespace SalesPurchaseBase.Documents
                     End If
 
                     If Application.OnWinFormsUIThread Then
-                        MsgBox(cancelReason, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+                        MsgBox(cancelReason, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     End If
 
                     ' The failure is rethrown as a cancellation, so the status change and the save
@@ -463,7 +463,7 @@ Namespace SalesPurchaseBase.Documents
                 ' shown right away.
                 Dim errorKey = AssertDeleteAllowed(prefix, BOI, New Long() {ItemID})
                 If errorKey IsNot Nothing Then
-                    DeleteInfo.Portal.Application.StartItem.MsgBox(errorKey, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.Ok, Nothing, "")
+                    DeleteInfo.Portal.Application.StartItem.MsgBox(errorKey, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
                     Throw New BW2CancelledException("User cancelled", Nothing)
                 End If
             End If
@@ -629,7 +629,7 @@ AND {Prefix}Document_Edit_Status_Dimension_ID <> " & DocumentEditStatus.ID.Close
             End If
 
             Dim sse As New ServerEventInfo(
-                ServerEventEnum.DeletedItemToRecycleBin, itemId, itemBoid, userId, Long.MaxValue, String.Empty, String.Empty) With {.DataDictionary = GetItemAssignmentEventDetailsOnDelete(p, itemId, itemBoid)}
+                ServerEventEnum.DeleteEvent, itemId, itemBoid, userId, Long.MaxValue, String.Empty, String.Empty) With {.DataDictionary = GetItemAssignmentEventDetailsOnDelete(p, itemId, itemBoid)}
             ' The event is posted into the same script, so it is raised together with the deletion
             ' statements queued above.
             p.PostServerEvent(dbs, sse, ServerEventContext.TargetType.None)

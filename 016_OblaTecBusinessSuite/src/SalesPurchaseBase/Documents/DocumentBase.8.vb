@@ -78,7 +78,7 @@ Namespace SalesPurchaseBase.Documents
         ''' <param name="aci">The action caller info.</param>
         ''' <remarks></remarks>
         <Obsolete("Replaced by BusinessItemEmailService and should be removed in future versions")>
-        <CallableAction(CallableActionMode.BackgroundProcess)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Async Sub SendAsEmailAttachment(ByVal aci As ActionCallerInfo)
             Dim sender As BusinessItem() = Nothing
             Try
@@ -89,14 +89,14 @@ Namespace SalesPurchaseBase.Documents
                 End With
 
                 ' Open Document
-                sender = Portal.CurrentInstance.OpenItems(aci.RelatedItemIDRange, aci.RelatedItemBOIDRange, BusinessItem.OpenStyle.ReadOnly, Nothing, Nothing)
+                sender = Portal.CurrentInstance.OpenItems(aci.RelatedItemIDRange, aci.RelatedItemBOIDRange, BusinessItem.OpenStyle.OpenReadOnly, Nothing, Nothing)
 
                 ' SaveEmails may return Nothing. One email is opened for editing, while several
                 ' only produce a message.
                 Dim emailIds As IList(Of String) = Await New SendAsEmailAttachment(Portal.CurrentInstance).SaveEmails(sender)
                 If Portal.CurrentInstance.Application.Interactive AndAlso emailIds IsNot Nothing Then
                     If emailIds.Count = 1 Then
-                        Portal.CurrentInstance.OpenItem(emailIds(0), BusinessItem.OpenStyle.Modify).Show()
+                        Portal.CurrentInstance.OpenItem(emailIds(0), BusinessItem.OpenStyle.OpenForWrite).Show()
                     ElseIf emailIds.Count > 1 Then
                         Portal.CurrentInstance.Application.StartItem.MsgBox("SalesPurchaseDocumentEmailAttachmentsGenerated", "SendAsEmailAttachment", MessageBoxStyle.Information, MessageBoxButtonStyle.OkOnly, Nothing, "")
                     End If
@@ -122,7 +122,7 @@ Namespace SalesPurchaseBase.Documents
         ''' </summary>
         ''' <param name="aci">The action caller info.</param>
         ''' <remarks></remarks>
-        <CallableAction(CallableActionMode.BackgroundProcess)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Async Sub SendAsEmailAttachmentByEmailService(ByVal aci As ActionCallerInfo)
             ' RunAsBackgroundProcessAsync is an Async Sub and cannot be awaited, so this method
             ' returns before the documents are processed.
@@ -168,7 +168,7 @@ Namespace SalesPurchaseBase.Documents
                             End If
                             ' Opening happens outside the Try, so a document that fails to open
                             ' ends the whole loop instead of being skipped.
-                            Dim document As DocumentBase = callingItem.Portal.OpenTypedItem(Of DocumentBase)(itemUniqueId, BusinessItem.OpenStyle.Hidden)
+                            Dim document As DocumentBase = callingItem.Portal.OpenTypedItem(Of DocumentBase)(itemUniqueId, BusinessItem.OpenStyle.Normal)
                             ' A failing action is logged and the loop moves on to the next
                             ' document. Finally closes the hidden document in every case.
                             Try

@@ -24,7 +24,7 @@ Namespace SalesPurchaseBase.Documents
 		''' Runs as a secure background process and sends each document as a public link using the
 		''' email transfer method.
 		''' </summary>
-		<CallableAction(CallableActionMode.BackgroundProcessSecure)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Async Sub SendAsLinkByEmailService(ByVal aci As ActionCallerInfo)
 			RunAsBackgroundProcessAsync(aci, Async Function(document As DocumentBase) As Task
 												 GenerateAndSendPublicLinkByEmail(document, DocumentPublicLinkService.DocumentTransferMethod.Email)

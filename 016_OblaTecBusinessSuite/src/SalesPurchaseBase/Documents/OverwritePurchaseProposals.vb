@@ -38,10 +38,10 @@ Namespace SalesPurchaseBase.Documents
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Properties.Add("RuntimeEdit_Item_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True)
-            Properties.Add("Runtime_WhereDocumentIdIn", BusinessProperty.BusinessPropertyDataTypeEnum.StringArray, True)
-            Properties.Add("Runtime_DocumentReferenceColumnName", BusinessProperty.BusinessPropertyDataTypeEnum.String, True).Value = "ProductVariantDemandItem_SalesDocument_ID"
-            Properties.Add("Runtime_DocumentItemReferenceColumnName", BusinessProperty.BusinessPropertyDataTypeEnum.String, True).Value = "ProductVariantDemandItem_SalesDocumentItem_ID"
+            Properties.Add("RuntimeEdit_Item_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
+            Properties.Add("Runtime_WhereDocumentIdIn", BusinessProperty.BusinessPropertyDataTypeEnum.tArrayOfLong, True)
+            Properties.Add("Runtime_DocumentReferenceColumnName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True).Value = "ProductVariantDemandItem_SalesDocument_ID"
+            Properties.Add("Runtime_DocumentItemReferenceColumnName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True).Value = "ProductVariantDemandItem_SalesDocumentItem_ID"
 
             Menus.Add("SaveIdsToOverwrite", "Overwrite", "disk")
             ' The button stays disabled until a row is ticked.
@@ -272,9 +272,9 @@ Namespace SalesPurchaseBase.Documents
                             ' The helper columns are added once per table; later refreshes reuse
                             ' them.
                             If t.Columns.Exists("Item_Checked") = False Then
-                                t.Columns.Add("Item_Checkable", OblaTec.BW2Global.DataTypeEnum.Bit)
-                                t.Columns.Add("Item_Readonly", OblaTec.BW2Global.DataTypeEnum.Bit)
-                                t.Columns.Add("Item_Checked", OblaTec.BW2Global.DataTypeEnum.Int).ValueFormat = ""
+                                t.Columns.Add("Item_Checkable", OblaTec.BW2Global.DataTypeEnum.tBoolean)
+                                t.Columns.Add("Item_Readonly", OblaTec.BW2Global.DataTypeEnum.tBoolean)
+                                t.Columns.Add("Item_Checked", OblaTec.BW2Global.DataTypeEnum.tInteger).ValueFormat = ""
                             End If
 
                             ' Passing False with no transition means the button state comes from

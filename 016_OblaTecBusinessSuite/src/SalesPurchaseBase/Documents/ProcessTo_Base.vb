@@ -113,17 +113,17 @@ Namespace SalesPurchaseBase.Documents
 
             MyBase.onCreate()
 
-            Properties.Add("Runtime_Source_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64, True)
-            Properties.Add("Runtime_Source_BusinessObject_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
-            Properties.Add("Runtime_Target_BusinessObject_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
-            Properties.Add("Runtime_Source_Subject", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
-            Properties.Add("Runtime_Source_Number", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
-            Properties.Add("DocumentCode", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True)
+            Properties.Add("Runtime_Source_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+            Properties.Add("Runtime_Source_BusinessObject_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+            Properties.Add("Runtime_Target_BusinessObject_Guid", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+            Properties.Add("Runtime_Source_Subject", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+            Properties.Add("Runtime_Source_Number", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+            Properties.Add("DocumentCode", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
             ' Editable columns are found by name. A grid column becomes editable only if a
             ' property named "RuntimeEdit_" plus the column name exists.
-            Properties.Add("RuntimeEdit_" & Prefix & "DocumentItem_Quantity", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
-            Properties.Add("RuntimeEdit_" & Prefix & "DocumentItem_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True)
+            Properties.Add("RuntimeEdit_" & Prefix & "DocumentItem_Quantity", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+            Properties.Add("RuntimeEdit_" & Prefix & "DocumentItem_Checked", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
 
             Menus.Add("SaveDocumentItems", "SaveDocumentItems", "disk")
             Menus.Add("Close", "Close")
@@ -304,11 +304,11 @@ Namespace SalesPurchaseBase.Documents
                 ' the computed quantities and rely on the stored edits instead.
                 If Not .Columns.Exists(Prefix & "DocumentItem_TotalQuantity") Then
 
-                    .Columns.Add(Prefix & "DocumentItem_TotalQuantity", DataTypeEnum.Decimal)
-                    .Columns.Add("Remaining_Delivered_Quantity", DataTypeEnum.Decimal)
-                    .Columns.Add("Remaining_Invoiced_Quantity", DataTypeEnum.Decimal)
-                    .Columns.Add("Maximum_Quantity", DataTypeEnum.Decimal)
-                    .Columns.Add("NonCheckableReason", DataTypeEnum.Text)
+                    .Columns.Add(Prefix & "DocumentItem_TotalQuantity", DataTypeEnum.tDecimal)
+                    .Columns.Add("Remaining_Delivered_Quantity", DataTypeEnum.tDecimal)
+                    .Columns.Add("Remaining_Invoiced_Quantity", DataTypeEnum.tDecimal)
+                    .Columns.Add("Maximum_Quantity", DataTypeEnum.tDecimal)
+                    .Columns.Add("NonCheckableReason", DataTypeEnum.tString)
 
                     ' This must run before the corrections, because it fills Maximum_Quantity,
                     ' against which each correction is checked.
@@ -339,9 +339,9 @@ Namespace SalesPurchaseBase.Documents
                 ' OnAddCheckedColumns reads Maximum_Quantity and Remaining_Delivered_Quantity.
                 If .Columns.Exists(Prefix & "DocumentItem_Checked") = False Then
 
-                    .Columns.Add(Prefix & "DocumentItem_Checked", DataTypeEnum.Int32).ValueFormat = "" 'ProcessToItemCheckedStatus
-                    .Columns.Add(Prefix & "DocumentItem_Checkable", DataTypeEnum.Boolean)
-                    .Columns.Add(Prefix & "DocumentItem_Editable", DataTypeEnum.Boolean)
+                    .Columns.Add(Prefix & "DocumentItem_Checked", DataTypeEnum.tInteger).ValueFormat = "" 'ProcessToItemCheckedStatus
+                    .Columns.Add(Prefix & "DocumentItem_Checkable", DataTypeEnum.tBoolean)
+                    .Columns.Add(Prefix & "DocumentItem_Editable", DataTypeEnum.tBoolean)
 
                     OnAddCheckedColumns(TG, t)
 

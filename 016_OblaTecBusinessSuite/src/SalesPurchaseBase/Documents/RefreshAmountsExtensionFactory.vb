@@ -50,7 +50,7 @@ Namespace SalesPurchaseBase.Documents
 
             Sub AfterDocumentTotalAmounts(dbs As DBScript, Prefix As String, DocumentIDSubquery As String) Implements IRefreshAmountsExtension.AfterDocumentTotalAmounts
                 dbs.AddMark("Failed to create refresh amount extension")
-                dbs.AddCheck(CheckType.AffectsOneRow, "SELECT 1")
+                dbs.AddCheck(CheckType.Empty, "SELECT 1")
             End Sub
 
             Sub BeforeDiscountLines(dbs As DBScript, Prefix As String, DocumentIDSubquery As String) Implements IRefreshAmountsExtension.BeforeDiscountLines

@@ -204,7 +204,7 @@ Namespace SalesPurchaseBase.Documents
                 End If
                 Dim bis = m_Portal.OpenItems(uniqueIds.Select(Function(x) x.Id).ToArray(),
                                              uniqueIds.Select(Function(x) x.Boid).ToArray(),
-                                             BusinessItem.OpenStyle.PelriVexCache)
+                                             BusinessItem.OpenStyle.OpenReadOnly)
                 ' The opened items are closed even if reading their properties fails.
                 Try
                     For Each bi In bis

@@ -52,24 +52,24 @@ Namespace Catalogs.Export.Dialog
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Me.Properties.Add("Runtime_ExportRangeGUID", BusinessProperty.BusinessPropertyDataTypeEnum.Guid, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportRangeGUID", BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("Runtime_ExportRangeGUID").RequiresValue = True
             Me.Properties("Runtime_ExportRangeGUID").BrowseGUID = "a7568f71-d6cc-4b0e-b9e7-dfb213d482f0"
 
             ' The suffixes 01 to 05 are the codes used in the comma list that ExportLanguages
             ' reads and writes.
-            Me.Properties.Add("Runtime_ExportLanguage01", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_ExportLanguage02", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_ExportLanguage03", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_ExportLanguage04", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_ExportLanguage05", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportLanguage01", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_ExportLanguage02", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_ExportLanguage03", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_ExportLanguage04", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_ExportLanguage05", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Me.Properties.Add("Runtime_ExportPicturesPath", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_ExportFilesPath", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_ExportFromDirectory", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportPicturesPath", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_ExportFilesPath", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_ExportFromDirectory", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Me.Properties.Add("Runtime_ExportExactDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_ExportModifiedItems", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportExactDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_ExportModifiedItems", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
         ''' <summary>
@@ -417,16 +417,16 @@ Namespace Catalogs.Export.Dialog
 
                 Do While blnDone = False
                     If blnCheckFilesPath AndAlso Me.ExportFilesPath = "" Then
-                        Me.MsgBox("ChooseExportFilesPath", "Prime", MessageBoxStyle.Warning, MessageBoxButtonStyle.OK, Nothing, "")
+                        Me.MsgBox("ChooseExportFilesPath", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         dlgRes = MyBase.ShowDialog()
                     Else
                         ' The pictures folder is checked only when exporting from a directory, and
                         ' it has to exist already; it is never created.
                         If ExportFromDirectory = True AndAlso Me.ExportPicturesPath = "" Then
-                            Me.MsgBox("ChoosePicturesPath", "Prime", MessageBoxStyle.Warning, MessageBoxButtonStyle.OK, Nothing, "")
+                            Me.MsgBox("ChoosePicturesPath", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                             dlgRes = MyBase.ShowDialog()
                         ElseIf ExportFromDirectory = True AndAlso IO.Directory.Exists(Me.ExportPicturesPath) = False Then
-                            Me.MsgBox("ChooseExistingPicturesPath", "Prime", MessageBoxStyle.Warning, MessageBoxButtonStyle.OK, Nothing, "")
+                            Me.MsgBox("ChooseExistingPicturesPath", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                             dlgRes = MyBase.ShowDialog()
                         Else
                             blnDone = True
@@ -451,7 +451,7 @@ Namespace Catalogs.Export.Dialog
 
                             errOccured = False
                         Catch ex As Exception
-                            Me.MsgBox("CouldNotCreatePath", "Prime", MessageBoxStyle.Warning, MessageBoxButtonStyle.OK, Nothing, "")
+                            Me.MsgBox("CouldNotCreatePath", "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                             errOccured = True
                             dlgRes = MyBase.ShowDialog()
                         End Try
@@ -526,11 +526,11 @@ Namespace Catalogs.Export.Dialog
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Me.Properties.Add("Runtime_ExportStructure", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportStructure", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("Runtime_ExportStructure").Value = True
-            Me.Properties.Add("Runtime_ExportTranslations", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportTranslations", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("Runtime_ExportTranslations").Value = True
-            Me.Properties.Add("Runtime_ExportPictures", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportPictures", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("Runtime_ExportPictures").Value = True
         End Sub
 
@@ -577,14 +577,14 @@ Namespace Catalogs.Export.Dialog
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Me.Properties.Add("Runtime_ExportStructure", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportStructure", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("Runtime_ExportStructure").Value = True
-            Me.Properties.Add("Runtime_ExportDefaultSettings", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportDefaultSettings", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("Runtime_ExportDefaultSettings").Value = True
 
-            Me.Properties.Add("Runtime_ExportData", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportData", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("Runtime_ExportData").Value = True
-            Me.Properties.Add("Runtime_ExportAdditionalPictures", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_ExportAdditionalPictures", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("Runtime_ExportAdditionalPictures").Value = True
         End Sub
 
@@ -635,12 +635,12 @@ Namespace Catalogs.Export.Dialog
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Me.Properties.Add("Runtime_JournalItem_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_JournalTopic_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_JournalPersonnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_JournalCreationDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_JournalSubject", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0)
-            Me.Properties.Add("Runtime_JournalText", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.None, 0)
+            Me.Properties.Add("Runtime_JournalItem_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_JournalTopic_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_JournalPersonnel_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_JournalCreationDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_JournalSubject", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("Runtime_JournalText", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
         Protected Overrides Sub OnControlEvent(sender As BW2Browser.Forms.Control, e As BW2Browser.Forms.ControlEventArg)
@@ -659,7 +659,7 @@ Namespace Catalogs.Export.Dialog
                         ' A subject is required. Without one the dialog stays open and nothing is
                         ' saved.
                         If strSubject = "" Then
-                            Me.MsgBox("JournalSubjectNeeded", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                            Me.MsgBox("JournalSubjectNeeded", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         Else
                             dlgItm = Me.CreateItem("f3570f5b-b39c-416c-a160-aa9b67623cf1", False)
 

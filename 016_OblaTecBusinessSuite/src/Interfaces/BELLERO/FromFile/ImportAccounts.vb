@@ -194,7 +194,7 @@ Namespace Interfaces.BELLERO.FromFile
                         ID = CLng(m_tbAccounts.GetValue(r, "Account_ID"))
                         bo_id = CLng(m_tbAccounts.GetValue(r, "Account_BOID"))
                     End If
-                    bi = m_BItem.OpenItem(ID, bo_id, BusinessItem.OpenStyle.Edit_Normal)
+                    bi = m_BItem.OpenItem(ID, bo_id, BusinessItem.OpenStyle.OpenForWrite)
                 End If
 
                 Dim bo_guid As String = bi.BusinessObject.GUID
@@ -239,7 +239,7 @@ Namespace Interfaces.BELLERO.FromFile
                 Select Case bi.Properties(s).DataType
                     ' The table is chosen by a name fragment, ignoring case. The first matching
                     ' branch wins, so branch order matters for names containing two fragments.
-                    Case OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.LookupList
+                    Case OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
                         Dim Code As String = Trim(vals(idx))
                         Dim ItemID As Long = 0
                         If InStr(s, "_Country_", CompareMethod.Text) > 0 Then

@@ -219,7 +219,7 @@ Public Class ImportAccountsIdentifiers
                     currentItemID = CLng(tbExistingIDs.GetValue(existingRowIndex, "ItemAdditionalRelation_ID"))
                     ItemBOID = CLng(tbExistingIDs.GetValue(existingRowIndex, "ItemAdditionalRelation_BOID"))
                 End If
-                bItem = m_BItem.OpenItem(currentItemID, ItemBOID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Write)
+                bItem = m_BItem.OpenItem(currentItemID, ItemBOID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
             End If
 
             Dim IndentityGUID As String = bItem.BusinessObject.GUID

@@ -256,7 +256,7 @@ Public Class ImportAccountsRelations
                     currentItemID = CLng(tbExistingRelations.GetValue(existingRowIndex, "AccountRelation_ID"))
                     ItemBOID = CLng(tbExistingRelations.GetValue(existingRowIndex, "AccountRelation_BOID"))
                 End If
-                bItem = m_BItem.OpenItem(currentItemID, ItemBOID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Write)
+                bItem = m_BItem.OpenItem(currentItemID, ItemBOID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite)
             End If
 
             Dim IndentityGUID As String = bItem.BusinessObject.GUID
@@ -306,7 +306,7 @@ Public Class ImportAccountsRelations
             [single] <> m_PersonnelName Then
                 If bi.Properties.Exists([single]) Then
                     Select Case bi.Properties([single]).DataType
-                        Case OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.List
+                        Case OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
                             Dim pValue As String = Trim(vals(j))
                             Dim itemID As Long = 0
                             ' Dimension and list columns pick their lookup table by name,

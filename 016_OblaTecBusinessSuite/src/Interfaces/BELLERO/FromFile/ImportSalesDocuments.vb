@@ -232,7 +232,7 @@ Namespace Interfaces.BELLERO.FromFile
                         ID = m_tbSalesDocs.GetValue(Index, "SalesDocument_ID")
                         BOID = m_tbSalesDocs.GetValue(Index, "SalesDocument_BOID")
                     End If
-                    BItem = m_BItem.OpenItem(ID, BOID, BusinessItem.OpenStyle.EditItem)
+                    BItem = m_BItem.OpenItem(ID, BOID, BusinessItem.OpenStyle.OpenForWrite)
 
                     ' The edit status is remembered so that SaveItem can restore it. Meanwhile the
                     ' document is marked as being edited.
@@ -272,7 +272,7 @@ Namespace Interfaces.BELLERO.FromFile
                         'Spezialbehandlungen
                         If bi.Properties.Exists(key) Then
                             Select Case bi.Properties(key).DataType
-                                Case BusinessProperty.BusinessPropertyDataTypeEnum.Dimension_ID
+                                Case BusinessProperty.BusinessPropertyDataTypeEnum.tID
                                     Dim Value As String = Trim(vals(Index))
                                     Dim ID As Long = 0
                                     ' Codes are matched as follows: accounts by InterfaceKey1,

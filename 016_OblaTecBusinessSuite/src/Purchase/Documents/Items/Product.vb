@@ -14,7 +14,7 @@ Public Class Product
         End If
 
         ' Must exist before SetAmountTaxReclaimable writes to it at the end of OnCreate.
-        Properties.Add("Runtime_AmountTaxReclaimable", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True)
+        Properties.Add("Runtime_AmountTaxReclaimable", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 
         MyBase.OnCreate()
 
@@ -105,9 +105,9 @@ Public Class Product
         ' The source line is reopened, and its document goes from Closed back to InProcess, each
         ' with a change event.
         DeleteInfo.AdditionalDBScript.AddSQL("UPDATE terpPurchaseDocumentsItems SET PurchaseDocumentItem_Completed=0 WHERE PurchaseDocumentItem_ID=[{ResultSet.sourceid_" & ItemID & ".Source_ID}]")
-        BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, BW2Global.ServerEventEnum.terp2ObjectChanged, "[{ResultSet.sourceid_" & ItemID & ".Source_ID}]")
+        BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, BW2Global.ServerEventEnum.UpdateEvent, "[{ResultSet.sourceid_" & ItemID & ".Source_ID}]")
         DeleteInfo.AdditionalDBScript.AddSQL("UPDATE terpPurchaseDocuments SET PurchaseDocument_Status_Dimension_ID=" & DocumentBase.DocumentStatus.ID.InProcess & " WHERE PurchaseDocument_Status_Dimension_ID=" & DocumentBase.DocumentStatus.ID.Closed & " AND PurchaseDocument_ID=[{ResultSet.sourcedocid_" & ItemID & ".PurchaseDocument_ID}]")
-        BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, BW2Global.ServerEventEnum.terp2ObjectChanged, "[{ResultSet.sourcedocid_" & ItemID & ".PurchaseDocument_ID}]")
+        BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, BW2Global.ServerEventEnum.UpdateEvent, "[{ResultSet.sourcedocid_" & ItemID & ".PurchaseDocument_ID}]")
         DeleteInfo.AdditionalDBScript.AddEndIf()
 
         ' The parent ID selected above lets the document's totals be recalculated without this

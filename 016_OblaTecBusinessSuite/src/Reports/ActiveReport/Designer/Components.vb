@@ -27,10 +27,10 @@ Namespace Reports.ActiveReport.Designer
             ' class.
             Me.AddLineSettings("")
 
-            Me.Properties.Add("StartX", BusinessProperty.BusinessPropertyDataTypeEnum.tLong, True, PropertyInfo.ContentType.Option, 0)
-            Me.Properties.Add("StartY", BusinessProperty.BusinessPropertyDataTypeEnum.tLong, True, PropertyInfo.ContentType.Option, 0)
-            Me.Properties.Add("EndX", BusinessProperty.BusinessPropertyDataTypeEnum.tLong, True, PropertyInfo.ContentType.Option, 0)
-            Me.Properties.Add("EndY", BusinessProperty.BusinessPropertyDataTypeEnum.tLong, True, PropertyInfo.ContentType.Option, 0)
+            Me.Properties.Add("StartX", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("StartY", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("EndX", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("EndY", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
         Friend Overrides Sub SetControl(Control As Object)
@@ -87,19 +87,19 @@ Namespace Reports.ActiveReport.Designer
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Me.Properties.Add("CanGrow", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.Option, 0)
-            Me.Properties.Add("CanShrink", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.Option, 0)
-            Me.Properties.Add("HideEmptyReport", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.Option, 0)
+            Me.Properties.Add("CanGrow", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("CanShrink", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("HideEmptyReport", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Dim prop As BusinessProperty = Me.Properties.Add("Report_GUID", BusinessProperty.BusinessPropertyDataTypeEnum.tBrowse, True, PropertyInfo.ContentType.Option, 0)
+            Dim prop As BusinessProperty = Me.Properties.Add("Report_GUID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal, 0)
             prop.BrowseGUID = "5fec98ec-85fa-4316-a778-f99fd888d4fa"
 
-            Me.Properties.Add("SubQueryPropName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Option, 0)
-            Me.Properties.Add("SubQueryRestriction", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Option, 0)
+            Me.Properties.Add("SubQueryPropName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("SubQueryRestriction", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Me.Properties.Add("FilterXML", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Option, 0)
-            Me.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Option, 0)
-            Me.Properties.Add("OptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.Option, 0)
+            Me.Properties.Add("FilterXML", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("OptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
             Me.Menus.Add("AddNormalFilterTag", "AddNormalFilterTag", "filter_new", "")
             Me.Menus.Add("AddExpandFilterTag", "AddExpandFilterTag", "filter_new", "")
@@ -366,14 +366,14 @@ Namespace Reports.ActiveReport.Designer
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Me.Properties.Add("BlackAndWhiteMode", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.Option, 0)
-            Me.Properties.Add("AutoRefresh", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.Option, 0)
+            Me.Properties.Add("BlackAndWhiteMode", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Me.Properties.Add("AutoRefresh", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
             Dim types As New ListItems(True)
             types.Add(CInt(GrapeCity.ActiveReports.SectionReportModel.ImageTypes.Emf), GrapeCity.ActiveReports.SectionReportModel.ImageTypes.Emf.ToString())
             types.Add(CInt(GrapeCity.ActiveReports.SectionReportModel.ImageTypes.Bitmap), GrapeCity.ActiveReports.SectionReportModel.ImageTypes.Bitmap.ToString())
             ' Emf is preselected as the first entry.
             types(0).Selected = True
-            Me.Properties.Add("ImageType", BusinessProperty.BusinessPropertyDataTypeEnum.tList, True, PropertyInfo.ContentType.Option, 0)
+            Me.Properties.Add("ImageType", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             Me.Properties("ImageType").ListItems = types
 
         End Sub

@@ -25,7 +25,7 @@ Namespace Reports.ActiveReport.Designer
 			MyBase.OnCreate()
 
 			' Mise en forme
-			Properties.Add("Alignment", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.stringNullable, True)
+			Properties.Add("Alignment", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 			Dim lAlignmentListItems As New ListItems(True)
 			lAlignmentListItems.Add(StringAlignment.Near, "Near")
 			lAlignmentListItems.Add(StringAlignment.Center, "Center")
@@ -41,15 +41,15 @@ Namespace Reports.ActiveReport.Designer
 			lDirectionListItems.Add(BarCodeDirection.TopToBottom, "TopToBottom")
 			lDirectionListItems.Add(BarCodeDirection.BottomToTop, "BottomToTop")
 			lDirectionListItems(0).Selected = True
-			Properties.Add("Direction", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.stringNullable, True)
+			Properties.Add("Direction", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 			Properties("Direction").ListItems = lDirectionListItems
 
 			AddFontProperties()
 
-			Properties.Add("BackColor", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.colorNullable, True)
+			Properties.Add("BackColor", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True)
 
 			' Type
-			Properties.Add("Style", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.stringNullable, True)
+			Properties.Add("Style", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
 			Dim lStyleListItems As New ListItems(False)
 			' BarCodeStyle.None is listed first with empty text, so it is the default and shows as
@@ -93,11 +93,11 @@ Namespace Reports.ActiveReport.Designer
 			Properties("Style").ListItems = lStyleListItems
 
 			' Options
-			Properties.Add("AutoSize", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.boolean, True)
-			Properties.Add("CheckSumEnabled", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.boolean, True)
+			Properties.Add("AutoSize", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
+			Properties.Add("CheckSumEnabled", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
 
 			' Affichage
-			Properties.Add("CaptionPosition", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.stringNullable, True)
+			Properties.Add("CaptionPosition", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
 			Dim lCaptionPositionListItems As New ListItems(True)
 			lCaptionPositionListItems.Add(BarCodeCaptionPosition.None, "")
@@ -106,20 +106,20 @@ Namespace Reports.ActiveReport.Designer
 			lCaptionPositionListItems(0).Selected = True
 			Properties("CaptionPosition").ListItems = lCaptionPositionListItems
 
-			Properties.Add("BarWidth", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.decimalNullable, True)
-			Properties.Add("Caption", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.stringNullable, True)
+			Properties.Add("BarWidth", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+			Properties.Add("Caption", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
-			Properties.Add("Code128DPI", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
-			Properties.Add("Code128BarAdjust", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
-			Properties.Add("Code128ModuleSize", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
+			Properties.Add("Code128DPI", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+			Properties.Add("Code128BarAdjust", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+			Properties.Add("Code128ModuleSize", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 
-			Properties.Add("Code49Grouping", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.boolean, True)
-			Properties.Add("Code49Group", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
+			Properties.Add("Code49Grouping", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
+			Properties.Add("Code49Group", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 			
-			Properties.Add("PDF417Column", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
-			Properties.Add("PDF417Row", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
-			Properties.Add("PDF417ErrorLevel", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
-			Properties.Add("PDF417Type", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.stringNullable, True)
+			Properties.Add("PDF417Column", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+			Properties.Add("PDF417Row", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+			Properties.Add("PDF417ErrorLevel", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+			Properties.Add("PDF417Type", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
 			' Liste
 			Dim lTypeListItems As New ListItems(True)
@@ -130,7 +130,7 @@ Namespace Reports.ActiveReport.Designer
 			lTypeListItems(0).Selected = True
 			Properties("PDF417Type").ListItems = lTypeListItems
 
-			Properties.Add("QRCodeModel", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.stringNullable, True)
+			Properties.Add("QRCodeModel", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
 			Dim lModelListItems As New ListItems(False)
 			lModelListItems.Add(QRCodeModel.Model1, "Model1")
@@ -138,7 +138,7 @@ Namespace Reports.ActiveReport.Designer
 			lModelListItems(0).Selected = True
 			Properties("QRCodeModel").ListItems = lModelListItems
 
-			Properties.Add("QRCodeErrorLevel", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.stringNullable, True)
+			Properties.Add("QRCodeErrorLevel", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
 			Dim lErrorLevelListItems As New ListItems(False)
 			' M comes first, so it is the default selection rather than L.
@@ -149,9 +149,9 @@ Namespace Reports.ActiveReport.Designer
 			lErrorLevelListItems(0).Selected = True
 			Properties("QRCodeErrorLevel").ListItems = lErrorLevelListItems
 
-			Properties.Add("QRCodeVersion", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
+			Properties.Add("QRCodeVersion", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 
-			Properties.Add("QRCodeMask", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.stringNullable, True)
+			Properties.Add("QRCodeMask", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
 			Dim lMaskListItems As New ListItems(False)
 			lMaskListItems.Add(QRCodeMask.Auto, "Auto")
@@ -166,11 +166,11 @@ Namespace Reports.ActiveReport.Designer
 			lMaskListItems(0).Selected = True
 			Properties("QRCodeMask").ListItems = lMaskListItems
 
-			Properties.Add("QRCodeConnection", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.boolean, True)
-			Properties.Add("QRCodeConnectionNo", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
+			Properties.Add("QRCodeConnection", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
+			Properties.Add("QRCodeConnectionNo", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 
 			' RSS
-			Properties.Add("RSSExpandedStackedRowCount", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.integerNullable, True)
+			Properties.Add("RSSExpandedStackedRowCount", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 		End Sub
 
 		''' <summary>

@@ -36,21 +36,21 @@ Namespace Reports.ActiveReport.Designer
             ' These property names must match the PropertyName strings in FillLayout and the Case
             ' labels in OnPropertyChanged. A renamed property silently loses its input or its
             ' write-back.
-            Properties.Add("Name", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("Position.x", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Single, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("Position.y", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Single, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("Size.Width", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Single, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("Size.Height", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Single, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("DefaultVisible", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("SectionCanGrow", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("SectionCanShrink", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("SectionBackColor", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Color, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("Name", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("Position.x", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("Position.y", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("Size.Width", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("Size.Height", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("DefaultVisible", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("SectionCanGrow", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("SectionCanShrink", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("SectionBackColor", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
             ' Creates ControlPropertyName, ControlTranslation and ControlTranslateFormat, which
             ' the Data tab and GetDataField use.
             AddDataProperties("Control")
 
-            Properties.Add("ControlTag", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("ControlTag", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
         End Sub
 
         Protected Overrides Sub OnLayout()
@@ -398,7 +398,7 @@ Namespace Reports.ActiveReport.Designer
                 End If
             Catch ex As Exception
                 BW2Browser.Infos.Portal.Trace.Log(ex, Me)
-                If Visible Then MsgBox(ex.ToString, "Prime", BW2Browser.Forms.MessageBoxStyle.Critical, BW2Browser.Forms.MessageBoxButtonStyle.OK, Nothing, "")
+                If Visible Then MsgBox(ex.ToString, "Prime", BW2Browser.Forms.MessageBoxStyle.Critical, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
             End Try
         End Sub
 
@@ -426,7 +426,7 @@ Namespace Reports.ActiveReport.Designer
         End Function
         '----------------------------------------Alignment
         Protected Sub AddAlignment()
-            Properties.Add("Alignment", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Enumeration, True, BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("Alignment", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
             ' Keys are Int32 positions 0 to 3. Item 0, Left, is preselected when nothing has been
             ' loaded yet.
@@ -443,7 +443,7 @@ Namespace Reports.ActiveReport.Designer
         ''' Keys are Int32 positions 0 to 2. Top is preselected.
         ''' </summary>
         Protected Sub AddVerticalAlignment()
-            Properties.Add("VerticalAlignment", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Enumeration, True, BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("VerticalAlignment", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
             Dim ListItems As New BW2Browser.Tools.ListItems(True)
             ListItems.Add(CType(0, Int32), "Top")
@@ -457,7 +457,7 @@ Namespace Reports.ActiveReport.Designer
         ''' Keys are Int32 positions 0 to 2. Auto is preselected.
         ''' </summary>
         Protected Sub AddAlignmentJustifyDetails()
-            Properties.Add("TextJustify", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Enumeration, True, BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("TextJustify", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
             Dim ListItems As New BW2Browser.Tools.ListItems(True)
             ListItems.Add(CType(0, Int32), "Auto")
@@ -469,12 +469,12 @@ Namespace Reports.ActiveReport.Designer
 
         '----------------------------------------Padding
         Protected Sub AddPadding()
-            Properties.Add("PaddingAll", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("PaddingAll", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
-            Properties.Add("PaddingLeft", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("PaddingTop", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("PaddingRight", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("PaddingBottom", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("PaddingLeft", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("PaddingTop", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("PaddingRight", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("PaddingBottom", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
         End Sub
 
         ''' <summary>
@@ -526,7 +526,7 @@ Namespace Reports.ActiveReport.Designer
 
         '----------------------------------------PageBreak
         Protected Sub AddPageBreakSetting()
-            Properties.Add("NewPage", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Enumeration, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("NewPage", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
             Dim ListItems As New OblaTec.BW2Browser.Tools.ListItems(True)
             ' Key 0 has an empty caption and is the preselected entry.
@@ -539,7 +539,7 @@ Namespace Reports.ActiveReport.Designer
         End Sub
 
         Protected Sub AddColumnBreakSetting()
-            Properties.Add("NewColumn", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Enumeration, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("NewColumn", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
             Dim ListItems As New OblaTec.BW2Browser.Tools.ListItems(True)
             ' Same keys as NewPage. Key 0 has an empty caption and is preselected.
@@ -553,9 +553,9 @@ Namespace Reports.ActiveReport.Designer
 
         '----------------------------------------Line
         Protected Sub AddLineSettings(Prefix As String)
-            Properties.Add(Prefix & "LineColor", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Color, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add(Prefix & "LineColor", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
-            Properties.Add(Prefix & "LineStyle", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Enumeration, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add(Prefix & "LineStyle", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
             Dim LineStyles As New OblaTec.BW2Browser.Tools.ListItems(True)
             ' Keys are Int32 positions 0 to 5. Transparent is preselected.
             LineStyles.Add(CType(0, Int32), "Transparent")
@@ -567,7 +567,7 @@ Namespace Reports.ActiveReport.Designer
             LineStyles.Item(0).Selected = True
             Properties(Prefix & "LineStyle").ListItems = LineStyles
 
-            Properties.Add(Prefix & "LineWeight", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Single, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add(Prefix & "LineWeight", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
         End Sub
 
         '----------------------------------------DataFields
@@ -597,7 +597,7 @@ Namespace Reports.ActiveReport.Designer
         Private Function IsTranslateable(PropertyName As String) As Boolean
             If PropertyName <> "" Then
                 If PropertyName.EndsWith("_ID") OrElse PropertyName.EndsWith("_BOID") Then
-                    If BW2Browser.BusinessObjects.BusinessProperties.GetPropertyDatatype(CType(m_Designer, Designer).GetDataType(PropertyName)) = BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Id Then
+                    If BW2Browser.BusinessObjects.BusinessProperties.GetPropertyDatatype(CType(m_Designer, Designer).GetDataType(PropertyName)) = BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID Then
                         Return True
                     End If
                 End If
@@ -741,9 +741,9 @@ Namespace Reports.ActiveReport.Designer
         End Function
 
         Friend Sub AddDataProperties(Prefix As String)
-            Properties.Add(Prefix & "PropertyName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add(Prefix & "Translation", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add(Prefix & "TranslateFormat", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, False, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add(Prefix & "PropertyName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add(Prefix & "Translation", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add(Prefix & "TranslateFormat", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
         End Sub
 
         ''' <summary>
@@ -767,21 +767,21 @@ Namespace Reports.ActiveReport.Designer
 
         '----------------------------------------Font
         Protected Sub AddFontProperties()
-            Properties.Add("FontName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Enumeration, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("FontName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
             ' The font lists come from the Designer type, so they are available before m_Designer
             ' is set.
             Dim ListItems As OblaTec.BW2Browser.Tools.ListItems = Designer.GetFontNameList(False)
             Properties("FontName").ListItems = ListItems
 
-            Properties.Add("FontSize", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Single, False, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("FontSize", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, False, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
             Properties("FontSize").ListItems = Designer.GetFontSizes(False)
 
-            Properties.Add("FontBold", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("FontItalic", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("FontUnderline", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
-            Properties.Add("FontStrikeout", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("FontBold", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("FontItalic", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("FontUnderline", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("FontStrikeout", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
-            Properties.Add("FontColor", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Color, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ContentTypeNone)
+            Properties.Add("FontColor", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
         End Sub
 
         ''' <summary>

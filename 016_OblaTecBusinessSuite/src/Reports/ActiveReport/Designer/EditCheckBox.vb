@@ -13,10 +13,10 @@ Friend Class EditCheckBox
         MyBase.OnCreate()
         Me.AddFontProperties()
         Me.AddPadding()
-        Me.Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_ARGBColor, True)
-        Me.Properties.Add("Checked", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Boolean, True)
-        Me.Properties.Add("WordWrap", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Boolean, True)
-        Me.Properties.Add("CheckAlignment", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Integer, True)
+        Me.Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True)
+        Me.Properties.Add("Checked", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
+        Me.Properties.Add("WordWrap", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
+        Me.Properties.Add("CheckAlignment", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
         Dim list As New BW2Browser.Tools.ListItems(True)
         ' These numbers are the System.Drawing.ContentAlignment values. OnPropertyChanged casts
         ' the stored integer straight to ContentAlignment, so any new entry must use one of them.
@@ -32,9 +32,9 @@ Friend Class EditCheckBox
         ' TopLeft stays preselected until SetControl loads the element's actual alignment.
         list(0).Selected = True
         Me.Properties.Item("CheckAlignment").ListItems = list
-        Me.Properties.Add("Caption", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_String, True)
-        Me.Properties.Add("DefaultStyle", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_String, True)
-        Properties.Add("CurrentStyle", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_String, True)
+        Me.Properties.Add("Caption", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+        Me.Properties.Add("DefaultStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+        Properties.Add("CurrentStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
     End Sub
 
     Friend Overrides Sub SetControl(Control As Object)

@@ -26,11 +26,11 @@ Namespace Reports.ActiveReport.Designer
       ' LineColor, LineStyle and LineWeight are read in SetControl but are not added in this
       ' class; they are expected after AddLineSettings.
       AddLineSettings("")
-      Properties.Add("StartX", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("StartY", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("EndX", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("EndY", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("Radius", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, PropertyInfo.ContentType.NotSpecified, 0)
+      Properties.Add("StartX", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("StartY", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("EndX", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("EndY", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("Radius", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 
     End Sub
 

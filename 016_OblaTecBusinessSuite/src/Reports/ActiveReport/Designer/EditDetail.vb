@@ -20,13 +20,13 @@ Namespace Reports.ActiveReport.Designer
             AddPageBreakSetting()
             AddColumnBreakSetting()
 
-            Properties.Add("RepeatToFill", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, Infos.PropertyInfo.ContentType.LocalizedList)
-            Properties.Add("KeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, Infos.PropertyInfo.ContentType.LocalizedList)
-            Properties.Add("ColumnCount", BusinessProperty.BusinessPropertyDataTypeEnum.Int16, True, Infos.PropertyInfo.ContentType.LocalizedList)
-            Properties.Add("ColumnSpacing", BusinessProperty.BusinessPropertyDataTypeEnum.Int32, True, Infos.PropertyInfo.ContentType.LocalizedList)
+            Properties.Add("RepeatToFill", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("KeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("ColumnCount", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("ColumnSpacing", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal)
 
             ' Format should be a list to have a dropdown list selection
-            Properties.Add("ColumnDirection", BusinessProperty.BusinessPropertyDataTypeEnum.List, True, Infos.PropertyInfo.ContentType.LocalizedList)
+            Properties.Add("ColumnDirection", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, Infos.PropertyInfo.ContentType.ctNormal)
 
             ' The list is keyed by the enum's integer value, so ColumnDirection is read and
             ' written through CInt. DownAcross is preselected as the initial choice.

@@ -21,15 +21,15 @@ Namespace Reports.ActiveReport.Designer
             MyBase.OnCreate()
             AddPageBreakSetting()
             AddColumnBreakSetting()
-            Properties.Add("KeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("ColumnLayout", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("PrintAtBottom", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.Default, 0)
+            Properties.Add("KeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("ColumnLayout", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("PrintAtBottom", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Properties.Add("GenFieldsFormatStyle", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("GenFieldsLHalfLeft", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("GenFieldsLHalfXML", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("GenFieldsRHalfLeft", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("GenFieldsRHalfXML", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Default, 0)
+            Properties.Add("GenFieldsFormatStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("GenFieldsLHalfLeft", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("GenFieldsLHalfXML", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("GenFieldsRHalfLeft", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("GenFieldsRHalfXML", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
 
         End Sub

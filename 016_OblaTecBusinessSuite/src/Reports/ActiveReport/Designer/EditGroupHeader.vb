@@ -29,20 +29,20 @@ Namespace Reports.ActiveReport.Designer
             AddDataProperties("Group")
             ' SortDirectionDownward and the GenFields values have no counterpart on the section.
             ' They are kept in the designer's special settings instead.
-            Properties.Add("SortDirectionDownward", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("KeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("ColumnLayout", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("UnderlayNext", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.Default, 0)
+            Properties.Add("SortDirectionDownward", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("KeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("ColumnLayout", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("UnderlayNext", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Properties.Add("GenFieldsFormatStyle", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("GenFieldsLHalfLeft", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("GenFieldsLHalfXML", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("GenFieldsRHalfLeft", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, PropertyInfo.ContentType.Default, 0)
-            Properties.Add("GenFieldsRHalfXML", BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.Default, 0)
+            Properties.Add("GenFieldsFormatStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("GenFieldsLHalfLeft", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("GenFieldsLHalfXML", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("GenFieldsRHalfLeft", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("GenFieldsRHalfXML", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
 
             'RepeatStyle
-            Properties.Add("RepeatStyle", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, PropertyInfo.ContentType.Default, 0)
+            Properties.Add("RepeatStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             ' The None entry has an empty caption, so a section without repeating shows a blank
             ' choice. That entry is preselected.
             Dim repeatStyleItems As New ListItems(True)
@@ -54,7 +54,7 @@ Namespace Reports.ActiveReport.Designer
             repeatStyleItems.Item(RepeatStyle.None).Selected = True
             Properties("RepeatStyle").ListItems = repeatStyleItems
 
-            Properties.Add("GroupKeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, PropertyInfo.ContentType.Default, 0)
+            Properties.Add("GroupKeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             Dim groupKeepTogetherItems As New ListItems(True)
             groupKeepTogetherItems.Add(GroupKeepTogether.None, "")
             groupKeepTogetherItems.Add(GroupKeepTogether.FirstDetail, "FirstDetail")

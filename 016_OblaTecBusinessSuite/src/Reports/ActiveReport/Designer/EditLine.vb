@@ -27,8 +27,8 @@ Namespace Reports.ActiveReport.Designer
 
       ' Position.x, Position.y, Size.Width and Size.Height are used throughout this class but are
       ' not added here; this class expects them after MyBase.OnCreate.
-      Properties.Add("LineColor", BusinessProperty.BusinessPropertyDataTypeEnum.Color, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("LineStyle", BusinessProperty.BusinessPropertyDataTypeEnum.Numeric, True, PropertyInfo.ContentType.NotSpecified, 0)
+      Properties.Add("LineColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("LineStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
       ' The list values must equal the integer values of the control's LineStyle. SetControl
       ' stores CInt of it, and OnPropertyChanged writes the selected number straight back.
       Dim _Items As New ListItems(True)
@@ -40,12 +40,12 @@ Namespace Reports.ActiveReport.Designer
       _Items.Add(5, "DashDotDot")
       _Items(0).Selected = True
       Properties("LineStyle").ListItems = _Items
-      Properties.Add("LineWeight", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("AnchorBottom", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("X1", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("X2", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("Y1", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("Y2", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True, PropertyInfo.ContentType.NotSpecified, 0)
+      Properties.Add("LineWeight", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("AnchorBottom", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("X1", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("X2", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("Y1", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("Y2", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
 
     End Sub
 

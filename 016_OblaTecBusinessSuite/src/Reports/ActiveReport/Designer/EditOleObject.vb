@@ -14,11 +14,11 @@ Namespace Reports.ActiveReport.Designer
 
     Protected Overrides Sub OnCreate()
       MyBase.OnCreate()
-      Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.Image, True, BW2Browser.Infos.PropertyInfo.ContentType.Common)
+      Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
       AddAlignment()
-      Properties.Add("Class", BusinessProperty.BusinessPropertyDataTypeEnum.String)
-      Properties.Add("Hyperlink", BusinessProperty.BusinessPropertyDataTypeEnum.String)
-      Properties.Add("SizeMode", BusinessProperty.BusinessPropertyDataTypeEnum.Enumeration)
+      Properties.Add("Class", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+      Properties.Add("Hyperlink", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+      Properties.Add("SizeMode", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
 
       Dim NewItems As BW2Browser.Tools.ListItems = _
       New BW2Browser.Tools.ListItems(True)

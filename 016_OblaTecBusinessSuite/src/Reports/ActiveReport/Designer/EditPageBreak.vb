@@ -22,7 +22,7 @@ Namespace Reports.ActiveReport.Designer
 
       MyBase.OnCreate()
 
-      Properties.Add("Enabled", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, True, PropertyInfo.ContentType.NotSpecified, 0)
+      Properties.Add("Enabled", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
     End Sub
 

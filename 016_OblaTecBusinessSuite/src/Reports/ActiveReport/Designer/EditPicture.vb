@@ -12,14 +12,14 @@ Friend Class EditPicture
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
 
-        Properties.Add("BackColor", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Color)
+        Properties.Add("BackColor", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tColor)
         AddLineSettings()
         AddAlignment()
-        Properties.Add("Title", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text)
-        Properties.Add("Description", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text)
-        Properties.Add("Hyperlink", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text)
-        Properties.Add("SQLStatement", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text)
-        Properties.Add("SizeMode", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.List)
+        Properties.Add("Title", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+        Properties.Add("Description", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+        Properties.Add("Hyperlink", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+        Properties.Add("SQLStatement", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+        Properties.Add("SizeMode", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
         Dim Sizes As New BW2Browser.Tools.ListItems(True)
         Sizes.Add(CInt(SizeModes.Clip), "Clip")
         Sizes.Add(CInt(SizeModes.Stretch), "Stretch")
@@ -27,7 +27,7 @@ Friend Class EditPicture
         ' Clip is only the initial selection; SetControl overwrites it with the control's mode.
         Sizes(0).Selected = True
         Properties("SizeMode").ListItems = Sizes
-        Properties.Add("KeepSpace", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean)
+        Properties.Add("KeepSpace", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
     End Sub
 
     Friend Overrides Sub SetControl(ByVal Control As Object)
@@ -137,7 +137,7 @@ Friend Class EditPicture
     Private Function KeepExistingPicture() As Boolean
         'returns true if No, returns false if Yes
         If m_Control.Image IsNot Nothing Then
-            Dim I As BW2Browser.Forms.MessageBoxButton = MsgBox("ReplacePicture", "Prime", BW2Browser.Forms.MessageBoxStyle.YesNo, BW2Browser.Forms.MessageBoxButtonStyle.No)
+            Dim I As BW2Browser.Forms.MessageBoxButton = MsgBox("ReplacePicture", "Prime", BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.YesNo)
             If I = BW2Browser.Forms.MessageBoxButton.No Then
                 Return True
             Else

@@ -13,23 +13,23 @@ Friend Class EditRTFBox
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
         ' Colors and lines
-        Me.Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_ARGBColor, True)
+        Me.Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True)
         'CanGrow
-        Me.Properties.Add("CanGrow", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Boolean, True)
+        Me.Properties.Add("CanGrow", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
         'CanShrink
-        Me.Properties.Add("CanShrink", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Boolean, True)
+        Me.Properties.Add("CanShrink", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
         'Multiline
-        Me.Properties.Add("MultiLine", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Boolean, True)
+        Me.Properties.Add("MultiLine", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
         'BulletIndent
-        Me.Properties.Add("BulletIndent", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Single, True)
+        Me.Properties.Add("BulletIndent", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
         'MaxLength
-        Me.Properties.Add("MaxLength", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Integer, True)
+        Me.Properties.Add("MaxLength", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
         'AsText
-        Me.Properties.Add("AsText", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Boolean, True)
+        Me.Properties.Add("AsText", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
         'AutomaticReplaceFields
-        Me.Properties.Add("AutoReplaceFields", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_Boolean, True)
+        Me.Properties.Add("AutoReplaceFields", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True)
         'Text
-        Me.Properties.Add("Caption", BusinessProperty.BusinessPropertyDataTypeEnum.BPX_String, True)
+        Me.Properties.Add("Caption", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
     End Sub
 
     Friend Overrides Sub SetControl(Control As Object)

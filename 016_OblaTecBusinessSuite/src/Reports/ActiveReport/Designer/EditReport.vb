@@ -290,8 +290,8 @@ Namespace Reports.ActiveReport.Designer
 
             ' These accept null. CType(Nothing, Boolean) gives False, so a cleared value reaches
             ' the footer as False.
-            Properties.Add("KeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeAcceptNull, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("PrintAtBottom", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeAcceptNull, True, PropertyInfo.ContentType.None, 0)
+            Properties.Add("KeepTogether", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("PrintAtBottom", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
         End Sub
 
         Friend Overrides Sub SetControl(ByVal Control As Object)
@@ -335,11 +335,11 @@ Namespace Reports.ActiveReport.Designer
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Properties.Add("PrintFrom2Page", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeAcceptNull, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("DateFilterVisible", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeAcceptNull, True, PropertyInfo.ContentType.None, 0)
+            Properties.Add("PrintFrom2Page", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("DateFilterVisible", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Properties.Add("FieldsLeftHalf", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeString, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("FieldsRightHalf", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeString, True, PropertyInfo.ContentType.None, 0)
+            Properties.Add("FieldsLeftHalf", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("FieldsRightHalf", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
         End Sub
 
@@ -392,8 +392,8 @@ Namespace Reports.ActiveReport.Designer
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Properties.Add("PrintFrom2Page", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeAcceptNull, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("IgnoreLastPage", BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeAcceptNull, True, PropertyInfo.ContentType.None, 0)
+            Properties.Add("PrintFrom2Page", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("IgnoreLastPage", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
 
         End Sub
 

@@ -25,16 +25,16 @@ Namespace Reports.ActiveReport.Designer
             AddAlignment()
             AddVerticalAlignment()
             AddFontProperties()
-            Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.Color, True, PropertyInfo.ContentType.None, 0)
+            Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, PropertyInfo.ContentType.ctNormal, 0)
 
-            Properties.Add("OutputFormat", BusinessProperty.BusinessPropertyDataTypeEnum.Text, False, PropertyInfo.ContentType.None, 0)
-            Properties.Add("MultiLine", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("WordWrap", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("CanGrow", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("CanShrink", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("DefaultStyle", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("CurrentStyle", BusinessProperty.BusinessPropertyDataTypeEnum.Text, True, PropertyInfo.ContentType.None, 0)
-            Properties.Add("SummaryGroup", BusinessProperty.BusinessPropertyDataTypeEnum.List, True, PropertyInfo.ContentType.None, 0)
+            Properties.Add("OutputFormat", BusinessProperty.BusinessPropertyDataTypeEnum.tString, False, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("MultiLine", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("WordWrap", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("CanGrow", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("CanShrink", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("DefaultStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("CurrentStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("SummaryGroup", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
 
             ' Keys 0, 1 and 2 are the integer values of SummaryRunning; SetControl reads it with
             ' CInt and OnPropertyChanged writes it back as an Integer.
@@ -43,7 +43,7 @@ Namespace Reports.ActiveReport.Designer
             SummaryItems.Add(1, "Group")
             SummaryItems.Add(2, "All")
             SummaryItems.Item(0).Selected = True
-            Properties.Add("SummaryRunning", BusinessProperty.BusinessPropertyDataTypeEnum.List, True, PropertyInfo.ContentType.None, 0)
+            Properties.Add("SummaryRunning", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Item("SummaryRunning").ListItems = SummaryItems
 
         End Sub

@@ -25,12 +25,12 @@ Namespace Reports.ActiveReport.Designer
 
       MyBase.OnCreate()
 
-      Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.Color, True, PropertyInfo.ContentType.NotSpecified, 0)
-      Properties.Add("RoundingRadius", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, True, PropertyInfo.ContentType.NotSpecified, 0)
+      Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, PropertyInfo.ContentType.ctNormal, 0)
+      Properties.Add("RoundingRadius", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
       ' LineColor, LineStyle and LineWeight are filled by SetControl but are not added in this
       ' class; they are expected after AddLineSettings.
       AddLineSettings("")
-      Properties.Add("ShapeStyle", BusinessProperty.BusinessPropertyDataTypeEnum.Numeric, True, PropertyInfo.ContentType.NotSpecified, 0)
+      Properties.Add("ShapeStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
       ' The list values must equal the integer values of ShapeType. SetControl stores CInt of the
       ' style, and OnPropertyChanged writes the number straight back.
       Dim _Items As New ListItems(True)

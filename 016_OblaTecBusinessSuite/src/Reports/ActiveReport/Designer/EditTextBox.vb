@@ -31,20 +31,20 @@ Namespace Reports.ActiveReport.Designer
 
             AddAlignmentJustifyDetails()
 
-            Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.Color)
-            Properties.Add("CharacterSpacing", BusinessProperty.BusinessPropertyDataTypeEnum.Integer)
-            Properties.Add("LineSpacing", BusinessProperty.BusinessPropertyDataTypeEnum.Integer)
-            Properties.Add("OutputFormat", BusinessProperty.BusinessPropertyDataTypeEnum.Text, False)
-            Properties.Add("MultiLine", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean)
-            Properties.Add("WordWrap", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean)
-            Properties.Add("CanGrow", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean)
-            Properties.Add("CanShrink", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean)
-            Properties.Add("Caption", BusinessProperty.BusinessPropertyDataTypeEnum.Text)
-            Properties.Add("DefaultStyle", BusinessProperty.BusinessPropertyDataTypeEnum.Text)
-            Properties.Add("CurrentStyle", BusinessProperty.BusinessPropertyDataTypeEnum.Text)
-            Properties.Add("Hyperlink", BusinessProperty.BusinessPropertyDataTypeEnum.Text)
-            Properties.Add("DistinctField", BusinessProperty.BusinessPropertyDataTypeEnum.Text)
-            Properties.Add("SummaryGroup", BusinessProperty.BusinessPropertyDataTypeEnum.Text)
+            Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor)
+            Properties.Add("CharacterSpacing", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
+            Properties.Add("LineSpacing", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
+            Properties.Add("OutputFormat", BusinessProperty.BusinessPropertyDataTypeEnum.tString, False)
+            Properties.Add("MultiLine", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("WordWrap", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("CanGrow", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("CanShrink", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
+            Properties.Add("Caption", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("DefaultStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("CurrentStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("Hyperlink", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("DistinctField", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("SummaryGroup", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
 
             Dim FunctionItems As New ListItems
             FunctionItems.Add(SummaryFunc.Sum, "Sum")
@@ -64,7 +64,7 @@ Namespace Reports.ActiveReport.Designer
             FunctionItems.Add(SummaryFunc.DStdDev, "DStdDev")
             FunctionItems.Add(SummaryFunc.DStdDevP, "DStdDevP")
             FunctionItems(SummaryFunc.Sum).Selected = True
-            Properties.Add("SummaryFunc", BusinessProperty.BusinessPropertyDataTypeEnum.Integer)
+            Properties.Add("SummaryFunc", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             Properties("SummaryFunc").ListItems = FunctionItems
 
             Dim RunningItems As New ListItems
@@ -72,7 +72,7 @@ Namespace Reports.ActiveReport.Designer
             RunningItems.Add(SummaryRunning.Group, "Group")
             RunningItems.Add(SummaryRunning.All, "All")
             RunningItems(SummaryRunning.None).Selected = True
-            Properties.Add("SummaryRunning", BusinessProperty.BusinessPropertyDataTypeEnum.Integer)
+            Properties.Add("SummaryRunning", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             Properties("SummaryRunning").ListItems = RunningItems
 
             Dim TypeItems As New ListItems
@@ -82,7 +82,7 @@ Namespace Reports.ActiveReport.Designer
             TypeItems.Add(SummaryType.SubTotal, "SubTotal")
             TypeItems.Add(SummaryType.PageCount, "PageCount")
             TypeItems(SummaryType.None).Selected = True
-            Properties.Add("SummaryType", BusinessProperty.BusinessPropertyDataTypeEnum.Integer)
+            Properties.Add("SummaryType", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             Properties("SummaryType").ListItems = TypeItems
         End Sub
 
@@ -312,12 +312,12 @@ Namespace Reports.ActiveReport.Designer
 
                     ' Each entry is used as both the value and the text, so the stored
                     ' OutputFormat is exactly the string shown.
-                    Case Global.OblaTec.BW2Global.DataTypeEnum.Boolean
+                    Case Global.OblaTec.BW2Global.DataTypeEnum.tBoolean
                         TheLook.Add("True/False", "True/False")
                         TheLook.Add("Yes/No", "Yes/No")
                         TheLook.Add("On/Off", "On/Off")
 
-                    Case Global.OblaTec.BW2Global.DataTypeEnum.Date
+                    Case Global.OblaTec.BW2Global.DataTypeEnum.tDate
                         TheLook.Add("ddd dd.MM.yyyy", "ddd dd.MM.yyyy")
                         TheLook.Add("ddd dd.MM.yyyy HH:mm", "ddd dd.MM.yyyy HH:mm")
 
@@ -332,12 +332,12 @@ Namespace Reports.ActiveReport.Designer
                         TheLook.Add("Medium Time", "Medium Time")
                         TheLook.Add("Long Time", "Long Time")
 
-                    Case Global.OblaTec.BW2Global.DataTypeEnum.Integer,
-                        Global.OblaTec.BW2Global.DataTypeEnum.Long,
-                        Global.OblaTec.BW2Global.DataTypeEnum.Currency,
-                        Global.OblaTec.BW2Global.DataTypeEnum.Decimal,
-                        Global.OblaTec.BW2Global.DataTypeEnum.Double,
-                        Global.OblaTec.BW2Global.DataTypeEnum.Single
+                    Case Global.OblaTec.BW2Global.DataTypeEnum.tInteger,
+                        Global.OblaTec.BW2Global.DataTypeEnum.tLong,
+                        Global.OblaTec.BW2Global.DataTypeEnum.tDecimal,
+                        Global.OblaTec.BW2Global.DataTypeEnum.tDecimal,
+                        Global.OblaTec.BW2Global.DataTypeEnum.tDouble,
+                        Global.OblaTec.BW2Global.DataTypeEnum.tDouble
 
                         ' For example, 1234.5 gives "1,234.5" with the first pattern and
                         ' "1,234.50" with the second. The first drops trailing zeros, and the

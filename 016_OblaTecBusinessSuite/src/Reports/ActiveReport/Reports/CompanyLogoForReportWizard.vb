@@ -28,10 +28,10 @@ Namespace Reports.ActiveReport.Reports
 
             ' Logo position always starts at 0, unlike the address position, which is restored
             ' from the registry.
-            Properties.Add("Runtime_Logo_Left", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_INTEGER).Value = 0
-            Properties.Add("Runtime_Logo_Top", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_INTEGER).Value = 0
+            Properties.Add("Runtime_Logo_Left", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger).Value = 0
+            Properties.Add("Runtime_Logo_Top", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger).Value = 0
 
-            With Properties.Add("Runtime_Address_Left", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_INTEGER)
+            With Properties.Add("Runtime_Address_Left", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
                 Dim val As Integer
 
                 'This property is stored as well.
@@ -47,7 +47,7 @@ Namespace Reports.ActiveReport.Reports
 
             End With
 
-            With Properties.Add("Runtime_Address_Top", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_INTEGER)
+            With Properties.Add("Runtime_Address_Top", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
                 Dim val As Integer
 
                 'This property is stored as well.
@@ -61,11 +61,11 @@ Namespace Reports.ActiveReport.Reports
 
             End With
 
-            Properties.Add("Runtime_Logo_Path", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_VARCHAR)
-            Properties.Add("Runtime_ApplyTo_Templates", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_BOOLEAN).Value = 1
-            Properties.Add("Runtime_ApplyTo_PDF_Templates", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_BOOLEAN).Value = 1
+            Properties.Add("Runtime_Logo_Path", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            Properties.Add("Runtime_ApplyTo_Templates", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean).Value = 1
+            Properties.Add("Runtime_ApplyTo_PDF_Templates", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean).Value = 1
 
-            With Properties.Add("Runtime_Company_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_ID)
+            With Properties.Add("Runtime_Company_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                 .BrowseGUID = "73282322-ad0b-4ad0-a08c-4af49deee133"    'Companies
                 Dim id As Long = 0
 
@@ -376,7 +376,7 @@ Namespace Reports.ActiveReport.Reports
 
             Dim TemplateItem As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Nothing
             Try
-                TemplateItem = OpenItem(reportID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Cached, Nothing)
+                TemplateItem = OpenItem(reportID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 
                 'Return self if this template has already been customized for this company
                 'Note: reports customizations are hard coded in reports themselves.
@@ -459,7 +459,7 @@ Namespace Reports.ActiveReport.Reports
                 ' The ForEach placeholders expand once per row captured by the updatedreports
                 ' result set, so mutations and events cover exactly the redirected reports.
                 dbtr.AddWriteMutationsForEach("[{ForEach.ResultSet.updatedreports.Report_ID}]", Portal.GetItemIDbyGUID("c056d7b0-5fdc-4404-a16e-4de358242596"))
-                Portal.PostServerEvent(dbtr, BW2Global.ServerEventEnum.PropertyChanged, "[{ForEach.ResultSet.updatedreports.Report_ID}]", "[{ForEachOther.updatedreports.Report_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
+                Portal.PostServerEvent(dbtr, BW2Global.ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.updatedreports.Report_ID}]", "[{ForEachOther.updatedreports.Report_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
 
                 dbtr.Execute()
             End Using

@@ -31,18 +31,18 @@ Namespace Reports.ActiveReport.Reports
     ''' the value FillRuntimeTemplateColumns writes.
     ''' </summary>
     Private Shared ReadOnly RuntimeFields As (Name As String, Type As BW2Global.DataTypeEnum)() = {
-      ("RuntimeAccount", BW2Global.DataTypeEnum.String),
-      ("RuntimeBillingAccount", BW2Global.DataTypeEnum.String),
-      ("RuntimeCompanySite_CountryPLZCity", BW2Global.DataTypeEnum.String),
-      ("RuntimeCompanySite_Phone", BW2Global.DataTypeEnum.String),
-      ("RuntimeCompanySite_Fax", BW2Global.DataTypeEnum.String),
-      ("RuntimeCompanyLine", BW2Global.DataTypeEnum.String),
-      ("RuntimeCityAndDate", BW2Global.DataTypeEnum.String),
-      ("RuntimeCompanyTextCaption1", BW2Global.DataTypeEnum.String),
-      ("RuntimeCompanyTextCaption2", BW2Global.DataTypeEnum.String),
-      ("RuntimeCompanyTextDescription1", BW2Global.DataTypeEnum.String),
-      ("RuntimeCompanyTextDescription2", BW2Global.DataTypeEnum.String),
-      ("RuntimeCompanyPictureDocumentId1", BW2Global.DataTypeEnum.Int64)}
+      ("RuntimeAccount", BW2Global.DataTypeEnum.tString),
+      ("RuntimeBillingAccount", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCompanySite_CountryPLZCity", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCompanySite_Phone", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCompanySite_Fax", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCompanyLine", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCityAndDate", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCompanyTextCaption1", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCompanyTextCaption2", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCompanyTextDescription1", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCompanyTextDescription2", BW2Global.DataTypeEnum.tString),
+      ("RuntimeCompanyPictureDocumentId1", BW2Global.DataTypeEnum.tLong)}
 
     Public Sub New()
       MyBase.New()

@@ -981,7 +981,7 @@ Namespace Reports.ActiveReport.Reports
 
             If (tb IsNot Nothing AndAlso tb.Columns.Exists(fieldStructure.FieldName)) Then
                 Select Case tb.Columns.Column(fieldStructure.FieldName).DataType
-                    Case BW2Global.DataTypeEnum.NUMERIC, BW2Global.DataTypeEnum.DECIMAL, BW2Global.DataTypeEnum.FLOAT
+                    Case BW2Global.DataTypeEnum.tDecimal, BW2Global.DataTypeEnum.tDecimal, BW2Global.DataTypeEnum.tDouble
                         ' Loop Table to find column max precision decimal
                         Dim iPrecision As Integer = 0
                         ' The widest fractional part found across all rows decides the digit
@@ -1334,14 +1334,14 @@ Namespace Reports.ActiveReport.Reports
                     ' rows, and LoadSubReportsUserSettings reads that back as no selection.
                     Dim MultiSelectFilter As New Tools.Table
                     If SelectedFilters IsNot Nothing AndAlso SelectedFilters.Count > 0 Then
-                        MultiSelectFilter.Columns.Add("FilterKey", BW2Global.DataTypeEnum.VARCHAR)
-                        MultiSelectFilter.Columns.Add("FilterCaptionKey", BW2Global.DataTypeEnum.VARCHAR)
-                        MultiSelectFilter.Columns.Add("FilterOptionKey", BW2Global.DataTypeEnum.VARCHAR)
-                        MultiSelectFilter.Columns.Add("FilterChecked", BW2Global.DataTypeEnum.BOOLEAN)
-                        MultiSelectFilter.Columns.Add("FilterMultiSelect", BW2Global.DataTypeEnum.BOOLEAN)
-                        MultiSelectFilter.Columns.Add("FilterRestrictAlways", BW2Global.DataTypeEnum.BOOLEAN)
-                        MultiSelectFilter.Columns.Add("FilterCombineAsOR", BW2Global.DataTypeEnum.BOOLEAN)
-                        MultiSelectFilter.Columns.Add("FilterSQL", BW2Global.DataTypeEnum.VARCHAR)
+                        MultiSelectFilter.Columns.Add("FilterKey", BW2Global.DataTypeEnum.tString)
+                        MultiSelectFilter.Columns.Add("FilterCaptionKey", BW2Global.DataTypeEnum.tString)
+                        MultiSelectFilter.Columns.Add("FilterOptionKey", BW2Global.DataTypeEnum.tString)
+                        MultiSelectFilter.Columns.Add("FilterChecked", BW2Global.DataTypeEnum.tBoolean)
+                        MultiSelectFilter.Columns.Add("FilterMultiSelect", BW2Global.DataTypeEnum.tBoolean)
+                        MultiSelectFilter.Columns.Add("FilterRestrictAlways", BW2Global.DataTypeEnum.tBoolean)
+                        MultiSelectFilter.Columns.Add("FilterCombineAsOR", BW2Global.DataTypeEnum.tBoolean)
+                        MultiSelectFilter.Columns.Add("FilterSQL", BW2Global.DataTypeEnum.tString)
                         ' All rows are allocated first and then filled by position, in the
                         ' hashtable's key order.
                         MultiSelectFilter.Rows.Add(SelectedFilters.Count)
@@ -2048,7 +2048,7 @@ Namespace Reports.ActiveReport.Reports
                                 If idImg <> 0 Then
                                     Dim i As OblaTec.BusinessSuite.Documents.DocumentBase = Nothing
                                     Try
-                                        i = CType(m_RE.Portal.OpenItem(idImg, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.ReadOnly, Nothing), OblaTec.BusinessSuite.Documents.DocumentBase)
+                                        i = CType(m_RE.Portal.OpenItem(idImg, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing), OblaTec.BusinessSuite.Documents.DocumentBase)
                                         Dim mstr() As Byte = i.GetBytes()
                                         Using SourceStream As IO.MemoryStream = New IO.MemoryStream(mstr)
                                             ' The decoded image is copied into a new Bitmap so it
@@ -2728,9 +2728,9 @@ Namespace Reports.ActiveReport.Reports
                         ' sections does nothing.
                         Select Case m_s.Type
                             Case GrapeCity.ActiveReports.Document.Section.SectionType.PageHeader
-                                m_RB.m_SP.SetAdditionalPropertyValue(Designer.Designer.ReportType.PageHeader, m_s.Name, "PrintFrom2Page", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BOOLEAN, value)
+                                m_RB.m_SP.SetAdditionalPropertyValue(Designer.Designer.ReportType.PageHeader, m_s.Name, "PrintFrom2Page", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, value)
                             Case GrapeCity.ActiveReports.Document.Section.SectionType.PageFooter
-                                m_RB.m_SP.SetAdditionalPropertyValue(Designer.Designer.ReportType.PageFooter, m_s.Name, "PrintFrom2Page", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BOOLEAN, value)
+                                m_RB.m_SP.SetAdditionalPropertyValue(Designer.Designer.ReportType.PageFooter, m_s.Name, "PrintFrom2Page", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, value)
                         End Select
                     End Set
                 End Property
@@ -2742,7 +2742,7 @@ Namespace Reports.ActiveReport.Reports
                     Set(value As Boolean)
                         Select Case m_s.Type
                             Case GrapeCity.ActiveReports.Document.Section.SectionType.PageFooter
-                                m_RB.m_SP.SetAdditionalPropertyValue(Designer.Designer.ReportType.PageFooter, m_s.Name, "IgnoreLastPage", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BOOLEAN, value)
+                                m_RB.m_SP.SetAdditionalPropertyValue(Designer.Designer.ReportType.PageFooter, m_s.Name, "IgnoreLastPage", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, value)
                         End Select
                     End Set
                 End Property

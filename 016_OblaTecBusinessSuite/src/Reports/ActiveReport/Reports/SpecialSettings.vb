@@ -95,12 +95,12 @@ Friend Class SpecialSettings
                             ap.PropertyDatatype = CType(XMLDoc.GetInteger(XMLDoc.GetElement("PropertyDatatype", el)), BusinessProperty.BusinessPropertyDataTypeEnum)
 
                             Select Case ap.PropertyDatatype
-                                Case BusinessProperty.BusinessPropertyDataTypeEnum.Bool
+                                Case BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean
                                     ap.PropertyValue = XMLDoc.GetBoolean(XMLDoc.GetElement("PropertyValue", el))
-                                Case BusinessProperty.BusinessPropertyDataTypeEnum.[Integer], BusinessProperty.BusinessPropertyDataTypeEnum.Enum _
-                                            , BusinessProperty.BusinessPropertyDataTypeEnum.Long
+                                Case BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger _
+                                            , BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
                                     ap.PropertyValue = XMLDoc.GetInteger(XMLDoc.GetElement("PropertyValue", el))
-                                Case BusinessProperty.BusinessPropertyDataTypeEnum.Decimal
+                                Case BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal
                                     ' An empty value element loads as zero instead of failing in
                                     ' Decimal.Parse.
                                     ap.PropertyValue = Decimal.Zero
@@ -111,10 +111,10 @@ Friend Class SpecialSettings
                                         ' the same under any user locale.
                                         ap.PropertyValue = Decimal.Parse(dVal, System.Globalization.CultureInfo.InvariantCulture)
                                     End If
-                                Case BusinessProperty.BusinessPropertyDataTypeEnum.Date
+                                Case BusinessProperty.BusinessPropertyDataTypeEnum.tDate
                                     ap.PropertyValue = XMLDoc.GetDate(XMLDoc.GetElement("PropertyValue", el))
-                                Case BusinessProperty.BusinessPropertyDataTypeEnum.ID _
-                                            , BusinessProperty.BusinessPropertyDataTypeEnum.ParentID
+                                Case BusinessProperty.BusinessPropertyDataTypeEnum.tID _
+                                            , BusinessProperty.BusinessPropertyDataTypeEnum.tID
                                     ap.PropertyValue = XMLDoc.GetLong(XMLDoc.GetElement("PropertyValue", el))
                                 Case Else
                                     ' Decoded here because the save side HTML-encodes text values.
@@ -177,15 +177,15 @@ Friend Class SpecialSettings
                         Value &= vbTab & "<PropertyDatatype>" & ap.PropertyDatatype & "</PropertyDatatype>" & vbNewLine
 
                         Select Case ap.PropertyDatatype
-                            Case BusinessProperty.BusinessPropertyDataTypeEnum.Bool _
-                                        , BusinessProperty.BusinessPropertyDataTypeEnum.[Integer], BusinessProperty.BusinessPropertyDataTypeEnum.Enum _
-                                        , BusinessProperty.BusinessPropertyDataTypeEnum.Long
+                            Case BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean _
+                                        , BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger _
+                                        , BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
                                 Value &= vbTab & "<PropertyValue>" & CInt(ap.PropertyValue) & "</PropertyValue>" & vbNewLine
-                            Case BusinessProperty.BusinessPropertyDataTypeEnum.Decimal
+                            Case BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal
                                 Value &= vbTab & "<PropertyValue>" & CDec(ap.PropertyValue).ToString(System.Globalization.CultureInfo.InvariantCulture) & "</PropertyValue>" & vbNewLine
-                            Case BusinessProperty.BusinessPropertyDataTypeEnum.ID _
-                                        , BusinessProperty.BusinessPropertyDataTypeEnum.ParentID _
-                                        , BusinessProperty.BusinessPropertyDataTypeEnum.[Date]
+                            Case BusinessProperty.BusinessPropertyDataTypeEnum.tID _
+                                        , BusinessProperty.BusinessPropertyDataTypeEnum.tID _
+                                        , BusinessProperty.BusinessPropertyDataTypeEnum.tDate
                                 Value &= vbTab & "<PropertyValue>" & CLng(ap.PropertyValue) & "</PropertyValue>" & vbNewLine
                             Case Else
                                 ' Encoded so that text with markup characters cannot break the XML

@@ -249,7 +249,7 @@ Namespace Sales.Documents.Items
 			' A new line has no ID yet, so its ID is resolved from its GUID inside the script.
 			sql += " AND SalesDocumentItem_ID <> " & IIf(ID <> 0, ID, ResolveID.FromGuid(dbs, GUID)).ToString
 			sql += " AND SalesDocumentItem_BOID = " & Portal.GetItemIDbyGUID(BusinessObjectGuid)
-			dbs.AddCheck(CheckType.RecordNotExists, sql)
+			dbs.AddCheck(CheckType.Empty, sql)
 			dbs.AddMark("")
 
 			' Refresh the amounts

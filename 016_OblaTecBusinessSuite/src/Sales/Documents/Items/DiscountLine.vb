@@ -46,7 +46,7 @@ Namespace Sales.Documents.Items
             Else
                 sql &= " AND (SalesDocumentItem2_Item01_Item_ID IS NULL OR SalesDocumentItem2_Item01_Item_ID = 0)"
             End If
-            dbs.AddCheck(CheckType.No, sql)
+            dbs.AddCheck(CheckType.Empty, sql)
             dbs.AddMark("")
 
             dbs.AddMark("BadDiscountLineTaxCode")
@@ -65,7 +65,7 @@ Namespace Sales.Documents.Items
                 sql &= " AND EXISTS (SELECT 1 FROM terpProducts WHERE Product_Group_Dimension_ID = " & CLng(Properties("SalesDocumentItem2_Item01_Item_ID").Value)
                 sql &= " AND SalesDocumentItem_Product_ID = Product_ID)"
             End If
-            dbs.AddCheck(CheckType.No, sql)
+            dbs.AddCheck(CheckType.Empty, sql)
             dbs.AddMark("")
 
             If DoNotRefreshTotals = False Then

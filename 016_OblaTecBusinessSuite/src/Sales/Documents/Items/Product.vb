@@ -518,7 +518,7 @@ Namespace Sales.Documents.Items
                                  " WHERE SalesDocumentItem_ID=[{ResultSet.sourceid_" & ItemID & ".Source_ID}]")
             ' The server event is posted inside the conditional block, so it only fires when a
             ' source exists.
-            BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.ClearSalesDocumentsByItem, "[{ResultSet.sourceid_" & ItemID & ".Source_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
+            BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.UpdateEvent, "[{ResultSet.sourceid_" & ItemID & ".Source_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
 
             'update documents for which items has been deleted
             DeleteInfo.AdditionalDBScript.AddSQL("UPDATE terpSalesDocuments" &
@@ -526,7 +526,7 @@ Namespace Sales.Documents.Items
                                  ", SalesDocument_Edit_Status_Dimension_ID=" & SalesPurchaseBase.DocumentEditStatus.ID.Released &
                                  " WHERE SalesDocument_Status_Dimension_ID=" & DocumentBase.DocumentStatus.ID.Closed &
                                  " AND SalesDocument_ID=[{ResultSet.sourcedocid_" & ItemID & ".SalesDocument_ID}]")
-            BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.ClearSalesDocumentsByItem, "[{ResultSet.sourcedocid_" & ItemID & ".SalesDocument_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
+            BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.UpdateEvent, "[{ResultSet.sourcedocid_" & ItemID & ".SalesDocument_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
 
             DeleteInfo.AdditionalDBScript.AddEndIf()
             ' This runs after AddEndIf, so amounts are refreshed whether or not a source was
@@ -707,7 +707,7 @@ WHERE SalesDocumentItem_ID = {0}", itemID)
         ''' The variant is always fixed. Date, quantity, warehouse and this line's ID are passed
         ''' only when the line is editable.
         ''' </summary>
-        <CallableAction(CallableActionMode.Default)>
+        <CallableAction(CallableActionMode.None)>
         Public Overridable Sub OpenDispositionView()
             Dim productVariantId As Long = CLng(Properties("SalesDocumentItem_ProductVariant_ID").Value)
             Dim targetDate As DateTime = CDate(Properties("SalesDocumentItem_TargetDeliveryDate").Value)
@@ -741,7 +741,7 @@ WHERE SalesDocumentItem_ID = {0}", itemID)
         ''' nothing. Existing relations of the selected lines are deleted first, and new ones are
         ''' created only for a non-zero object. A result of 0 therefore just unlinks.
         ''' </summary>
-        <CallableAction(CallableActionMode.Default Or CallableActionMode.MultiSelect)>
+        <CallableAction(CallableActionMode.None Or CallableActionMode.SharedAction)>
         Public Shared Sub LinkToMaintenanceAndRepair(ByVal aci As ActionCallerInfo)
             Dim p As Portal = aci.GetCallingBusinessItem(False).Portal
             Dim mbb As MessageBoxButton

@@ -42,8 +42,8 @@ Namespace Sales.Documents.Items
             ' A runtime mirror of SalesDocumentItem_IncludeInSum that always holds its negation.
             ' OnPropertyChanged keeps the two opposite in both directions.
             Me.Properties.Add("Runtime_InvertedIncludeInSum",
-                              BusinessProperty.BusinessPropertyDataTypeEnum.Bool,
-                              True, Infos.PropertyInfo.ContentType.None,
+                              BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean,
+                              True, Infos.PropertyInfo.ContentType.ctNormal,
                               BusinessProperty.BusinessPropertySystemProperties.None).Value = Not CBool(Properties.Item("SalesDocumentItem_IncludeInSum").Value)
         End Sub
 
@@ -127,7 +127,7 @@ Namespace Sales.Documents.Items
             With Portal.CurrentInstance
                 ' The event is posted for each line of the same result set, so lines changed here
                 ' get their references updated too.
-                .PostServerEvent(dbs, OblaTec.BW2Global.ServerEventEnum.DocumentPeriodChanged, "[{ForEach.ResultSet.LinesToBeUpdated.ID}]", "[{ForEachOther.BOID}]", Long.MaxValue, Long.MaxValue, "", "")
+                .PostServerEvent(dbs, OblaTec.BW2Global.ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.LinesToBeUpdated.ID}]", "[{ForEachOther.BOID}]", Long.MaxValue, Long.MaxValue, "", "")
             End With
 
         End Sub

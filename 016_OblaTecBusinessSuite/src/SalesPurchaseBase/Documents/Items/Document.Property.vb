@@ -94,13 +94,13 @@ Namespace SalesPurchaseBase.Documents.Items
 
             'Create local properties
             'DC_Currency_ID: Currency of document
-            Me.Properties.Add("Runtime_DC_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+            Me.Properties.Add("Runtime_DC_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             'CC_Currency_ID: Currency of company
-            Me.Properties.Add("Runtime_CC_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+            Me.Properties.Add("Runtime_CC_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             'FAC_Currency_ID: Currency of financial account
-            Me.Properties.Add("Runtime_FAC_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+            Me.Properties.Add("Runtime_FAC_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
             'BC_Currency_ID: Base currency
-            Me.Properties.Add("Runtime_BC_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Int64)
+            Me.Properties.Add("Runtime_BC_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger)
 
             ' Header defaults are applied only to new lines; saved lines keep their stored values.
             If ID = 0 Then SetDefaultValues()
@@ -370,7 +370,7 @@ Namespace SalesPurchaseBase.Documents.Items
                 ' afterwards.
                 dbs.AddMark("WarehouseDeliveryRequiresWarehouseManagement")
                 Dim sql As String = "SELECT ProductVariant_ID FROM terpProductsVariants WHERE ProductVariant_ID = " & CLng(Me.Properties(Prefix & "DocumentItem_ProductVariant_ID").Value) & " AND ProductVariant_WarehouseManaged = 0"
-                dbs.AddCheck(CheckType.Fail, sql)
+                dbs.AddCheck(CheckType.Empty, sql)
                 dbs.AddMark("")
             End If
 
@@ -466,7 +466,7 @@ WHERE {Prefix}DocumentItem_ID = {ItemID}")
 
                 DocumentBase.RefreshAmounts(dbs, Prefix, CStr(DocumentID))
 
-                DeleteInfo.Portal.PostServerEvent(dbs, ServerEventEnum.RefreshHistoryAndDocuments, DocumentID, documentBoid, DeleteInfo.Portal.User.ID, Long.MaxValue)
+                DeleteInfo.Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, DocumentID, documentBoid, DeleteInfo.Portal.User.ID, Long.MaxValue)
             Else
                 ' A line that can't be found is only logged, and the base handler still runs.
                 BW2Browser.Portal.CurrentInstance.Trace.Log($"An item with ID [{ItemID}] is being deleted but cannot be found in the database.", Nothing)
@@ -1436,7 +1436,7 @@ WHERE {Prefix}DocumentItem_ID = {ItemID}")
                 & " AND " & prefix & "Document_ID=" & docID _
                 & " AND " & prefix & "Document_BOID IN (" & SalesDocuments.BOID.NotInvoices & ")")
 
-            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.RefreshHistoryAndDocuments, docID, "", Long.MaxValue, Long.MaxValue)
+            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, docID, "", Long.MaxValue, Long.MaxValue)
         End Sub
 
         ''' <summary>
@@ -1508,7 +1508,7 @@ WHERE {Prefix}DocumentItem_ID = {ItemID}")
                 & " AND " & prefix & "Document_ID=" & docID)
 
 
-            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.RefreshHistoryAndDocuments, docID, "", Long.MaxValue, Long.MaxValue)
+            dbs.Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, docID, "", Long.MaxValue, Long.MaxValue)
         End Sub
 
 #End Region

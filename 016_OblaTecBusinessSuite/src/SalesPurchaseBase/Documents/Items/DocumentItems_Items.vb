@@ -327,7 +327,7 @@ Namespace SalesPurchaseBase.Documents.Items
 						Dim theQuery As String = "SELECT Product_ID FROM terpProducts WHERE Product_ID = " & p & " AND Product_ItemSecurityActive = 1" &
 							" AND NOT EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = Product_ID AND ItemSecuritySetting_Related_Item_ID = " & parentDocCompany & ")" &
 							" AND EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = Product_ID AND ItemSecuritySetting_BOID = " & Portal.GetItemIDbyGUID("cb143c50-ef3d-4b04-aafa-86d00e311519") & ")"
-						dbs.AddCheck(CheckType.CorrectAll, theQuery) ' use of correct all to avoid any masking errors due to discrepancies between business logic and the query here
+						dbs.AddCheck(CheckType.Empty, theQuery) ' use of correct all to avoid any masking errors due to discrepancies between business logic and the query here
 						dbs.AddMark("")
 					End If
 				End If
@@ -338,7 +338,7 @@ Namespace SalesPurchaseBase.Documents.Items
 						dbs.AddMark("SalesPurchaseDocumentItemFinancialAccountSecurity")
 						Dim theQuery As String = "SELECT FinancialAccount_ID FROM terpFinancialAccounts WHERE FinancialAccount_ID = " & fa & " AND FinancialAccount_ItemSecurityActive = 1" &
 							" AND NOT EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = FinancialAccount_ID AND ItemSecuritySetting_Related_Item_ID = " & parentDocCompany & ")"
-						dbs.AddCheck(CheckType.CorrectAll, theQuery) ' use of correct all to avoid any masking errors due to discrepancies between business logic and the query here
+						dbs.AddCheck(CheckType.Empty, theQuery) ' use of correct all to avoid any masking errors due to discrepancies between business logic and the query here
 						dbs.AddMark("")
 					End If
 				End If
@@ -350,7 +350,7 @@ Namespace SalesPurchaseBase.Documents.Items
 					Dim theQuery As String = "SELECT Taxcode_ID FROM terpTaxcodes WHERE Taxcode_ID = " & CLng(Properties(m_Prefix & "DocumentItem_Taxcode_ID").Value) &
 				" AND Taxcode_CompanyRelationFilterActive = 1" &
 				" AND NOT EXISTS (SELECT 1 FROM terpItemsSecuritySettings WHERE ItemSecuritySetting_Item_ID = Taxcode_ID AND ItemSecuritySetting_Related_Item_ID = " & parentDocCompany & ")"
-					dbs.AddCheck(CheckType.CorrectAll, theQuery) ' use of correct all to avoid any masking errors due to discrepancies between business logic and the query here
+					dbs.AddCheck(CheckType.Empty, theQuery) ' use of correct all to avoid any masking errors due to discrepancies between business logic and the query here
 					dbs.AddMark("")
 				End If
 
@@ -362,7 +362,7 @@ Namespace SalesPurchaseBase.Documents.Items
 					' flagged. This matches the validation rule, which allows NULL.
 					Dim theQuery As String = "SELECT CostUnit_ID FROM terpCostUnits WHERE CostUnit_ID = " & CLng(Properties(m_Prefix & "DocumentItem_CostUnit_ID").Value) &
 				" AND CostUnit_Company_ID <> " & parentDocCompany
-					dbs.AddCheck(CheckType.CorrectAll, theQuery) ' use of correct all to avoid any masking errors due to discrepancies between business logic and the query here
+					dbs.AddCheck(CheckType.Empty, theQuery) ' use of correct all to avoid any masking errors due to discrepancies between business logic and the query here
 					dbs.AddMark("")
 				End If
 			End If

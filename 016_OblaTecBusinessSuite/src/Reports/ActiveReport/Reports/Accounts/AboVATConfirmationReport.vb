@@ -26,7 +26,7 @@ Public Class AboVATConfirmationReport
             frm.Properties("Runtime_DateUntil").Value = New Date(Date.Today.Year - 1, 12, 31)
 
             ' Any result other than OK cancels the whole engine, and no restrictions are set.
-            If frm.ShowDialog() <> OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.DialogResult_OK Then
+            If frm.ShowDialog() <> OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK Then
                 ReportEngine.Cancelled = True
                 Exit Sub
             End If
@@ -42,7 +42,7 @@ Public Class AboVATConfirmationReport
 
         ' Added only when missing, so repeated runs on the same item don't add it twice.
         If Not ReportEngine.BusinessItem.Properties.Exists("Runtime_AssignedTo_Personnel_ID") Then
-            ReportEngine.BusinessItem.Properties.Add("Runtime_AssignedTo_Personnel_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_ID)
+            ReportEngine.BusinessItem.Properties.Add("Runtime_AssignedTo_Personnel_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID)
         End If
         ReportEngine.BusinessItem.Properties("Runtime_AssignedTo_Personnel_ID").ManagedValue = ReportEngine.Portal.User.ID
 
@@ -70,7 +70,7 @@ Public Class DataAboVATConfirmationReport
 
     Protected Overridable Sub AddRuntimeColumns()
         If Not TableMaster.Columns.Exists("RuntimeAccount") Then
-            TableMaster.Columns.Add("RuntimeAccount", BW2Global.DataTypeEnum.ftString)
+            TableMaster.Columns.Add("RuntimeAccount", BW2Global.DataTypeEnum.tString)
         End If
         Dim address As String = ""
 

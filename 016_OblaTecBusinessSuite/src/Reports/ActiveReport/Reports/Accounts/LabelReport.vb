@@ -44,7 +44,7 @@ Public Class LabelReport
                         ElseIf PersonnelID <> 0 Then
                             Dim Pers As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Nothing
                             Try
-                                Pers = BW2Browser.Portal.CurrentInstance.OpenItem(PersonnelID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Cached, Nothing)
+                                Pers = BW2Browser.Portal.CurrentInstance.OpenItem(PersonnelID, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing)
                                 ' Only Employee items supply an address; any other item leaves the
                                 ' text unchanged.
                                 If TypeOf Pers Is BusinessSuite.Personnels.Employee Then
@@ -108,7 +108,7 @@ Public Class DataLabelReport
         End If
 
         If Not TableDetail.Columns.Exists("CompanySite_ID") Then
-            TableDetail.Columns.Add("CompanySite_ID", BW2Global.DataTypeEnum.ftLong)
+            TableDetail.Columns.Add("CompanySite_ID", BW2Global.DataTypeEnum.tLong)
         End If
 
         For i As Integer = 0 To TableDetail.RowCount - 1
@@ -127,7 +127,7 @@ Public Class AccountsLabelsWizard
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
 
-        Properties.Add("Runtime_CompanySite_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.BP_ID).BrowseGUID = "148873ea-e563-40ef-9ebd-f682f95f00f3"    'CompanySites
+        Properties.Add("Runtime_CompanySite_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID).BrowseGUID = "148873ea-e563-40ef-9ebd-f682f95f00f3"    'CompanySites
 
     End Sub
 

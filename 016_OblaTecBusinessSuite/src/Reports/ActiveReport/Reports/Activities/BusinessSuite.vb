@@ -84,7 +84,7 @@ Namespace Reports.ActiveReport.Reports.Activities
         ''' of each related item, taken from its ID and BOID.
         ''' </summary>
         Protected Overrides Sub OnGettingData()
-            TableDetail.Columns.Add("ItemAdditionalRelation_Related_Item_Text", DataTypeEnum.String)
+            TableDetail.Columns.Add("ItemAdditionalRelation_Related_Item_Text", DataTypeEnum.tString)
             TableDetail.FullTranslate(ReportEngine.Portal, "ItemAdditionalRelation_Related_Item_ID", "ItemAdditionalRelation_Related_Item_BOID", "ItemAdditionalRelation_Related_Item_Text", "Medium")
         End Sub
 

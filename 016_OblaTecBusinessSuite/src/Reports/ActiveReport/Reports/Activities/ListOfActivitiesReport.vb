@@ -67,8 +67,8 @@ Namespace Reports.ActiveReport.Reports.Activities
         ''' both columns stay empty.
         ''' </summary>
         Protected Overridable Sub AddRuntimeColumns()
-            TableMaster.Columns.Add("Runtime_DateFrom", DataTypeEnum.Date)
-            TableMaster.Columns.Add("Runtime_DateTo", DataTypeEnum.Date)
+            TableMaster.Columns.Add("Runtime_DateFrom", DataTypeEnum.tDate)
+            TableMaster.Columns.Add("Runtime_DateTo", DataTypeEnum.tDate)
             If TableMaster.RowCount >= 0 AndAlso (ReportEngine.BusinessItem.Properties.Exists("Runtime_DateFrom") And ReportEngine.BusinessItem.Properties.Exists("Runtime_DateTo")) Then
                 TableMaster.SetValue(0, "Runtime_DateFrom", CDate(ReportEngine.BusinessItem.Properties("Runtime_DateFrom").Value).Date)
                 TableMaster.SetValue(0, "Runtime_DateTo", CDate(ReportEngine.BusinessItem.Properties("Runtime_DateTo").Value).Date)

@@ -27,8 +27,8 @@ Namespace Reports.ActiveReport.Reports.Activities
             Else
                 TableDetail.Clear()
             End If
-            TableDetail.Columns.Add("ActRel_BOID", DataTypeEnum.Long)
-            TableDetail.Columns.Add("ActRel_Text", DataTypeEnum.String)
+            TableDetail.Columns.Add("ActRel_BOID", DataTypeEnum.tLong)
+            TableDetail.Columns.Add("ActRel_Text", DataTypeEnum.tString)
 
             Dim T As BW2Browser.Tools.Table = Nothing
             With ReportEngine.BusinessItem

@@ -51,31 +51,31 @@ Namespace Reports.ActiveReport.Reports.Connectors
     Protected Shared Sub AddInfoColumns(ByVal table As Tools.Table, ByVal prefix As String)
 
       If Not table.Columns.Exists("Runtime_" + prefix + "Version") Then
-        table.Columns.Add("Runtime_" + prefix + "Version", DataTypeEnum.String)
+        table.Columns.Add("Runtime_" + prefix + "Version", DataTypeEnum.tString)
       End If
 
       If Not table.Columns.Exists("Runtime_" + prefix + "Exponent") Then
-        table.Columns.Add("Runtime_" + prefix + "Exponent", DataTypeEnum.String)
+        table.Columns.Add("Runtime_" + prefix + "Exponent", DataTypeEnum.tString)
       End If
 
       If Not table.Columns.Exists("Runtime_" + prefix + "Modulus") Then
-        table.Columns.Add("Runtime_" + prefix + "Modulus", DataTypeEnum.String)
+        table.Columns.Add("Runtime_" + prefix + "Modulus", DataTypeEnum.tString)
       End If
 
       If Not table.Columns.Exists("Runtime_" + prefix + "ExponentLength") Then
-        table.Columns.Add("Runtime_" + prefix + "ExponentLength", DataTypeEnum.Int32)
+        table.Columns.Add("Runtime_" + prefix + "ExponentLength", DataTypeEnum.tInteger)
       End If
 
       If Not table.Columns.Exists("Runtime_" + prefix + "ModulusLength") Then
-        table.Columns.Add("Runtime_" + prefix + "ModulusLength", DataTypeEnum.Int32)
+        table.Columns.Add("Runtime_" + prefix + "ModulusLength", DataTypeEnum.tInteger)
       End If
 
       If Not table.Columns.Exists("Runtime_" + prefix + "Hash") Then
-        table.Columns.Add("Runtime_" + prefix + "Hash", DataTypeEnum.String)
+        table.Columns.Add("Runtime_" + prefix + "Hash", DataTypeEnum.tString)
       End If
 
       If Not table.Columns.Exists("Runtime_" + prefix + "HashAlgorithm") Then
-        table.Columns.Add("Runtime_" + prefix + "HashAlgorithm", DataTypeEnum.String)
+        table.Columns.Add("Runtime_" + prefix + "HashAlgorithm", DataTypeEnum.tString)
       End If
     End Sub
 
@@ -139,19 +139,19 @@ Namespace Reports.ActiveReport.Reports.Connectors
     Protected Shared Sub AddGeneralColumns(ByVal table As Tools.Table)
 
       If Not table.Columns.Exists("Runtime_DateTime") Then
-        table.Columns.Add("Runtime_DateTime", DataTypeEnum.DateTime)
+        table.Columns.Add("Runtime_DateTime", DataTypeEnum.tDate)
       End If
 
       If Not table.Columns.Exists("Runtime_UserId") Then
-        table.Columns.Add("Runtime_UserId", DataTypeEnum.String)
+        table.Columns.Add("Runtime_UserId", DataTypeEnum.tString)
       End If
 
       If Not table.Columns.Exists("Runtime_PartnerId") Then
-        table.Columns.Add("Runtime_PartnerId", DataTypeEnum.String)
+        table.Columns.Add("Runtime_PartnerId", DataTypeEnum.tString)
       End If
 
       If Not table.Columns.Exists("Runtime_BankName") Then
-        table.Columns.Add("Runtime_BankName", DataTypeEnum.String)
+        table.Columns.Add("Runtime_BankName", DataTypeEnum.tString)
       End If
 
     End Sub

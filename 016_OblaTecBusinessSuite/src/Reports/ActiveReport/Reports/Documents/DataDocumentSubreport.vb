@@ -36,12 +36,12 @@ Namespace Reports.ActiveReport.Reports.Documents
             Dim itemBOID As Long
             ' Columns are only added when missing, so a table that already has them keeps its
             ' columns.
-            If TableDetail.Columns.Exists("Document_Archive_Text") = False Then TableDetail.Columns.Add("Document_Archive_Text", DataTypeEnum.String)
-            If TableDetail.Columns.Exists("Document_Versions_AutoSave_Text") = False Then TableDetail.Columns.Add("Document_Versions_AutoSave_Text", DataTypeEnum.String)
-            If TableDetail.Columns.Exists("Document_Series_Document_Text") = False Then TableDetail.Columns.Add("Document_Series_Document_Text", DataTypeEnum.String)
-            If TableDetail.Columns.Exists("Document_Created_Date_User") = False Then TableDetail.Columns.Add("Document_Created_Date_User", DataTypeEnum.String)
-            If TableDetail.Columns.Exists("Document_Modified_Date_User") = False Then TableDetail.Columns.Add("Document_Modified_Date_User", DataTypeEnum.String)
-            If TableDetail.Columns.Exists("Document_Item_ID_Text") = False Then TableDetail.Columns.Add("Document_Item_ID_Text", DataTypeEnum.String)
+            If TableDetail.Columns.Exists("Document_Archive_Text") = False Then TableDetail.Columns.Add("Document_Archive_Text", DataTypeEnum.tString)
+            If TableDetail.Columns.Exists("Document_Versions_AutoSave_Text") = False Then TableDetail.Columns.Add("Document_Versions_AutoSave_Text", DataTypeEnum.tString)
+            If TableDetail.Columns.Exists("Document_Series_Document_Text") = False Then TableDetail.Columns.Add("Document_Series_Document_Text", DataTypeEnum.tString)
+            If TableDetail.Columns.Exists("Document_Created_Date_User") = False Then TableDetail.Columns.Add("Document_Created_Date_User", DataTypeEnum.tString)
+            If TableDetail.Columns.Exists("Document_Modified_Date_User") = False Then TableDetail.Columns.Add("Document_Modified_Date_User", DataTypeEnum.tString)
+            If TableDetail.Columns.Exists("Document_Item_ID_Text") = False Then TableDetail.Columns.Add("Document_Item_ID_Text", DataTypeEnum.tString)
             For i As Integer = 0 To TableDetail.RowCount - 1
                 ' CBool throws on a null or non-boolean value, so each flag column must hold a
                 ' value on every row.

@@ -21,7 +21,7 @@ Namespace Reports.ActiveReport.Reports.Documents
         ''' from DocumentLink_Item_ID and its BOID.
         ''' </summary>
         Protected Overrides Sub OnGettingData()
-            TableDetail.Columns.Add("DocuRel_Text", DataTypeEnum.String)
+            TableDetail.Columns.Add("DocuRel_Text", DataTypeEnum.tString)
             TableDetail.FullTranslate(Me.ReportEngine.Portal, "DocumentLink_Item_ID", "DocumentLink_Item_BOID", "DocuRel_Text", "Medium")
         End Sub
 

@@ -14,19 +14,19 @@ Namespace Reports.ActiveReport.Reports.Financials
         ''' </summary>
         Public Shared Sub AddAccountInfoToReportTables(ByVal dataReport As DataBinder)
             If Not dataReport.TableMaster.Columns.Exists("RuntimeAccount") Then
-                dataReport.TableMaster.Columns.Add("RuntimeAccount", DataTypeEnum.STRING)
+                dataReport.TableMaster.Columns.Add("RuntimeAccount", DataTypeEnum.tString)
             End If
             If Not dataReport.TableMaster.Columns.Exists("RuntimeAccountContactName") Then
-                dataReport.TableMaster.Columns.Add("RuntimeAccountContactName", DataTypeEnum.STRING)
+                dataReport.TableMaster.Columns.Add("RuntimeAccountContactName", DataTypeEnum.tString)
             End If
             If Not dataReport.TableMaster.Columns.Exists("RuntimeCompanySite_CountryPLZCity") Then
-                dataReport.TableMaster.Columns.Add("RuntimeCompanySite_CountryPLZCity", DataTypeEnum.STRING)
+                dataReport.TableMaster.Columns.Add("RuntimeCompanySite_CountryPLZCity", DataTypeEnum.tString)
             End If
             If Not dataReport.TableMaster.Columns.Exists("RuntimeCompanyLine") Then
-                dataReport.TableMaster.Columns.Add("RuntimeCompanyLine", DataTypeEnum.STRING)
+                dataReport.TableMaster.Columns.Add("RuntimeCompanyLine", DataTypeEnum.tString)
             End If
             If Not dataReport.TableMaster.Columns.Exists("RuntimeCityAndDate") Then
-                dataReport.TableMaster.Columns.Add("RuntimeCityAndDate", DataTypeEnum.STRING)
+                dataReport.TableMaster.Columns.Add("RuntimeCityAndDate", DataTypeEnum.tString)
             End If
 
 

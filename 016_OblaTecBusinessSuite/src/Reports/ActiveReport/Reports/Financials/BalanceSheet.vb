@@ -51,11 +51,11 @@ Namespace Reports.ActiveReport.Reports.Financials
         Protected Overrides Sub OnAfterGetData()
             If TableDetail Is Nothing OrElse Not TableDetail.ClientConnected Then Exit Sub
 
-            If Not TableMaster.Columns.Exists("Runtime_Account_Chart_Name") Then TableMaster.Columns.Add("Runtime_Account_Chart_Name", DataTypeEnum.String)
-            If Not TableMaster.Columns.Exists("Runtime_Account_Company_Name") Then TableMaster.Columns.Add("Runtime_Account_Company_Name", DataTypeEnum.String)
-            If Not TableMaster.Columns.Exists("Runtime_Balance_Interval") Then TableMaster.Columns.Add("Runtime_Balance_Interval", DataTypeEnum.String)
-            If Not TableMaster.Columns.Exists("Runtime_Currency_Code") Then TableMaster.Columns.Add("Runtime_Currency_Code", DataTypeEnum.String)
-            If Not TableMaster.Columns.Exists("Runtime_AdditionalTitle") Then TableMaster.Columns.Add("Runtime_AdditionalTitle", DataTypeEnum.String)
+            If Not TableMaster.Columns.Exists("Runtime_Account_Chart_Name") Then TableMaster.Columns.Add("Runtime_Account_Chart_Name", DataTypeEnum.tString)
+            If Not TableMaster.Columns.Exists("Runtime_Account_Company_Name") Then TableMaster.Columns.Add("Runtime_Account_Company_Name", DataTypeEnum.tString)
+            If Not TableMaster.Columns.Exists("Runtime_Balance_Interval") Then TableMaster.Columns.Add("Runtime_Balance_Interval", DataTypeEnum.tString)
+            If Not TableMaster.Columns.Exists("Runtime_Currency_Code") Then TableMaster.Columns.Add("Runtime_Currency_Code", DataTypeEnum.tString)
+            If Not TableMaster.Columns.Exists("Runtime_AdditionalTitle") Then TableMaster.Columns.Add("Runtime_AdditionalTitle", DataTypeEnum.tString)
 
             Dim s As String = ""
 
@@ -146,7 +146,7 @@ Namespace Reports.ActiveReport.Reports.Financials
             MyBase.OnAfterGetData()
         End Sub
 
-        Private Sub AddField(ByVal Name As String, Optional ByVal Type As DataTypeEnum = DataTypeEnum.String)
+        Private Sub AddField(ByVal Name As String, Optional ByVal Type As DataTypeEnum = DataTypeEnum.tString)
             If Not TableMaster.Columns.Exists(Name) Then TableMaster.Columns.Add(Name, Type)
         End Sub
     End Class

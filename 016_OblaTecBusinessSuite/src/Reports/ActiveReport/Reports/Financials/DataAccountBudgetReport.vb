@@ -77,11 +77,11 @@ Namespace Reports.ActiveReport.Reports.Financials
             ' The properties are created on the business item only once; later runs reuse them and
             ' only overwrite the value.
             If Not m_RE.BusinessItem.Properties.Exists("Runtime_FinancialDocumentItemWhere") Then
-                m_RE.BusinessItem.Properties.Add("Runtime_FinancialDocumentItemWhere", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.STRING, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
+                m_RE.BusinessItem.Properties.Add("Runtime_FinancialDocumentItemWhere", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             End If
 
             If Not m_RE.BusinessItem.Properties.Exists("Runtime_FinancialAccountTypeFilter") Then
-                m_RE.BusinessItem.Properties.Add("Runtime_FinancialAccountTypeFilter", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.STRING, True, BW2Browser.Infos.PropertyInfo.ContentType.None, 0)
+                m_RE.BusinessItem.Properties.Add("Runtime_FinancialAccountTypeFilter", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             End If
 
             m_RE.BusinessItem.Properties("Runtime_FinancialDocumentItemWhere").ManagedValue = m_Runtime_FinancialDocumentItemWhere
@@ -123,11 +123,11 @@ Namespace Reports.ActiveReport.Reports.Financials
 
             If Not TableDetail Is Nothing Then
                 If Not TableDetail.Columns.Exists("Structure_Code") Then
-                    TableDetail.Columns.Add("Structure_Code", DataTypeEnum.STRING)
+                    TableDetail.Columns.Add("Structure_Code", DataTypeEnum.tString)
                 End If
 
                 If Not TableDetail.Columns.Exists("Structure_Code_Text") Then
-                    TableDetail.Columns.Add("Structure_Code_Text", DataTypeEnum.INT64)
+                    TableDetail.Columns.Add("Structure_Code_Text", DataTypeEnum.tLong)
                 End If
 
                 For i As Integer = 0 To TableDetail.RowCount - 1

@@ -18,11 +18,11 @@ Namespace Reports.ActiveReport.Reports.Financials
 
             If Not TableMaster Is Nothing Then
                 If Not TableMaster.Columns.Exists("Master_AccountIdentifierLabel") Then
-                    TableMaster.Columns.Add("Master_AccountIdentifierLabel", DataTypeEnum.STRING)
+                    TableMaster.Columns.Add("Master_AccountIdentifierLabel", DataTypeEnum.tString)
                 End If
 
                 If Not TableMaster.Columns.Exists("Master_AccountIdentifier") Then
-                    TableMaster.Columns.Add("Master_AccountIdentifier", DataTypeEnum.STRING)
+                    TableMaster.Columns.Add("Master_AccountIdentifier", DataTypeEnum.tString)
                 End If
 
                 If TableMaster.RowCount > 0 Then
@@ -48,11 +48,11 @@ Namespace Reports.ActiveReport.Reports.Financials
 
             If Not TableDetail Is Nothing Then
                 If Not TableDetail.Columns.Exists("Detail_Information") Then
-                    TableDetail.Columns.Add("Detail_Information", DataTypeEnum.STRING)
+                    TableDetail.Columns.Add("Detail_Information", DataTypeEnum.tString)
                 End If
 
                 If Not TableDetail.Columns.Exists("Detail_CounterParty") Then
-                    TableDetail.Columns.Add("Detail_CounterParty", DataTypeEnum.STRING)
+                    TableDetail.Columns.Add("Detail_CounterParty", DataTypeEnum.tString)
                 End If
 
                 For lRowIndex As Integer = 0 To TableDetail.RowCount - 1

@@ -17,7 +17,7 @@ Namespace Reports.ActiveReport.Reports.Financials
             MyBase.OnAfterGetData()
             ' The column is added only if it is missing, so a second call does not add it twice.
             If Not TableMaster.Columns.Exists("Runtime_DueSinceDays") Then
-                TableMaster.Columns.Add("Runtime_DueSinceDays", DataTypeEnum.Int32)
+                TableMaster.Columns.Add("Runtime_DueSinceDays", DataTypeEnum.tInteger)
             End If
             ' The value is stored in master row 0 only. An empty master table gets nothing.
             If TableMaster.RowCount > 0 Then

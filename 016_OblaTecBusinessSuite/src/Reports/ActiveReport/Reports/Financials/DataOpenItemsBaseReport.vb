@@ -59,12 +59,12 @@ Namespace Reports.ActiveReport.Reports.Financials
             ' they are.
             For Each fldName In DebitCreditRuntimeFieldPairs
                 If Not TableDetail.Columns.Exists(fldName) Then
-                    TableDetail.Columns.Add(fldName, DataTypeEnum.Currency)
+                    TableDetail.Columns.Add(fldName, DataTypeEnum.tDecimal)
                 End If
             Next
 
             If Not TableDetail.Columns.Exists(AccountingSideField) Then
-                TableDetail.Columns.Add(AccountingSideField, DataTypeEnum.Integer)
+                TableDetail.Columns.Add(AccountingSideField, DataTypeEnum.tInteger)
             End If
 
             ' A row for which neither IsDebitBalance nor IsCreditBalance is true gets no pair
@@ -103,15 +103,15 @@ Namespace Reports.ActiveReport.Reports.Financials
             Next
 
             If Not TableMaster.Columns.Exists("Runtime_DatePer") Then
-                TableMaster.Columns.Add("Runtime_DatePer", DataTypeEnum.Date)
+                TableMaster.Columns.Add("Runtime_DatePer", DataTypeEnum.tDate)
             End If
 
             If Not TableMaster.Columns.Exists("Runtime_DatePaymentPer") Then
-                TableMaster.Columns.Add("Runtime_DatePaymentPer", DataTypeEnum.Date)
+                TableMaster.Columns.Add("Runtime_DatePaymentPer", DataTypeEnum.tDate)
             End If
 
             If Not TableMaster.Columns.Exists("Runtime_Company_Name") Then
-                TableMaster.Columns.Add("Runtime_Company_Name", DataTypeEnum.String)
+                TableMaster.Columns.Add("Runtime_Company_Name", DataTypeEnum.tString)
             End If
 
             ' Runtime values are written to the first master row only; an empty master table gets

@@ -107,7 +107,7 @@ Namespace Reports.ActiveReport.Reports.Financials
                         Dim formulaColumn As String = CStr(ftable.GetValue(i, "TaxcodeStructure_Code"))
                         ' Throws if the evaluator returned no value for this id.
                         Dim formulaValue As Decimal = result(formulaId)
-                        TableMaster.Columns.Add(formulaColumn, BW2Global.DataTypeEnum.Decimal)
+                        TableMaster.Columns.Add(formulaColumn, BW2Global.DataTypeEnum.tDecimal)
                         TableMaster.SetValue(0, formulaColumn, formulaValue)
                     Next
                 End If

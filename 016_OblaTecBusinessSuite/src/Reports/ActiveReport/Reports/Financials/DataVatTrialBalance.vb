@@ -55,16 +55,16 @@ Namespace Reports.ActiveReport.Reports.Financials
                 ' The Exists checks mean a column that is already present is reused, not added
                 ' twice.
                 If TableMaster.Columns.Exists("Runtime_Account_Company_Name") = False Then
-                    TableMaster.Columns.Add("Runtime_Account_Company_Name", BW2Global.DataTypeEnum.Text)
+                    TableMaster.Columns.Add("Runtime_Account_Company_Name", BW2Global.DataTypeEnum.tString)
                 End If
                 If TableMaster.Columns.Exists("Runtime_Balance_Interval") = False Then
-                    TableMaster.Columns.Add("Runtime_Balance_Interval", BW2Global.DataTypeEnum.Text)
+                    TableMaster.Columns.Add("Runtime_Balance_Interval", BW2Global.DataTypeEnum.tString)
                 End If
                 If TableMaster.Columns.Exists("Runtime_VATAccounting_Date") = False Then
-                    TableMaster.Columns.Add("Runtime_VATAccounting_Date", BW2Global.DataTypeEnum.Text)
+                    TableMaster.Columns.Add("Runtime_VATAccounting_Date", BW2Global.DataTypeEnum.tString)
                 End If
                 If TableMaster.Columns.Exists("Runtime_AdditionalTitle") = False Then
-                    TableMaster.Columns.Add("Runtime_AdditionalTitle", BW2Global.DataTypeEnum.Text)
+                    TableMaster.Columns.Add("Runtime_AdditionalTitle", BW2Global.DataTypeEnum.tString)
                 End If
                 ' The interval reads as the start date, then the R_To caption and the end date,
                 ' both in short date format.

@@ -43,7 +43,7 @@ Namespace Reports.ActiveReport.Reports.Helpdesk
         ''' </summary>
         Protected Overrides Sub OnGettingData()
 
-            Me.TableDetail.Columns.Add("ItemAdditionalRelation_Related_Item_Text", DataTypeEnum.String)
+            Me.TableDetail.Columns.Add("ItemAdditionalRelation_Related_Item_Text", DataTypeEnum.tString)
             Me.TableDetail.FullTranslate(Me.ReportEngine.Portal, "ItemAdditionalRelation_Related_Item_ID", "ItemAdditionalRelation_Related_Item_BOID", "ItemAdditionalRelation_Related_Item_Text", "Medium")
 
         End Sub
@@ -301,8 +301,8 @@ Namespace Reports.ActiveReport.Reports.Helpdesk
             Else
                 TableDetail.Clear()
             End If
-            TableDetail.Columns.Add("CaseRel_BOID", DataTypeEnum.Item)
-            TableDetail.Columns.Add("CaseRel_Text", DataTypeEnum.String)
+            TableDetail.Columns.Add("CaseRel_BOID", DataTypeEnum.tLong)
+            TableDetail.Columns.Add("CaseRel_Text", DataTypeEnum.tString)
 
             Dim item = ReportEngine.BusinessItem
             ' The case ID is converted to Long before it is put into the SQL text, so only a

@@ -53,9 +53,9 @@ Public Class DataPersonnelReport
         If ReportDateUntil = Nothing Then ReportDateUntil = New DateTime(DateTime.Now.Year, 12, 31)
 
         'add new columns
-        TableDetail.Columns.Add("Service_Plan_Hours", DataTypeEnum.Decimal)
-        TableDetail.Columns.Add("Service_Date_Month_Medium", DataTypeEnum.String)
-        TableDetail.Columns.Add("Service_Actual_Target_Diff", DataTypeEnum.Decimal)
+        TableDetail.Columns.Add("Service_Plan_Hours", DataTypeEnum.tDecimal)
+        TableDetail.Columns.Add("Service_Date_Month_Medium", DataTypeEnum.tString)
+        TableDetail.Columns.Add("Service_Actual_Target_Diff", DataTypeEnum.tDecimal)
 
         'get a emp workload instance
         Dim EmpWL As IEmployeeWorkload = EmployeeDispositionFactory.WorkloadInstance

@@ -109,14 +109,14 @@ Public Class HolidayReport
         '- Consolidated table data
         '--------------------------------------------------------------------------------------------
         Dim NewTableDetail As New Tools.Table
-        NewTableDetail.Columns.Add("Service_Date_Year", DataTypeEnum.Integer)
-        NewTableDetail.Columns.Add("QuantityIssued", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HolidayBalance", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HolidayCarryOver", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HolidaysTotal", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HolidaysRemaining", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HoursPerDay", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("DaysIssued", DataTypeEnum.Decimal)
+        NewTableDetail.Columns.Add("Service_Date_Year", DataTypeEnum.tInteger)
+        NewTableDetail.Columns.Add("QuantityIssued", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HolidayBalance", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HolidayCarryOver", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HolidaysTotal", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HolidaysRemaining", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HoursPerDay", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("DaysIssued", DataTypeEnum.tDecimal)
 
         Dim yearFrom, yearUntil As Integer
         Dim tYear As Tuple(Of Integer, Integer) = Me.CalculateYearInterval(HistHolidayData, ConsolidatedData)

@@ -27,12 +27,12 @@ Namespace Reports.ActiveReport.Reports.Projects
 			Dim t As New Table()
 			' Only levels 1 to 4 get columns. Activities take the level below their task.
 			For l As Integer = 1 To 4
-				t.Columns.Add("GH" & l & "Code", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "Name", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "Person", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "Status", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "DateSpan", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "Type", BW2Global.DataTypeEnum.Integer)
+				t.Columns.Add("GH" & l & "Code", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "Name", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "Person", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "Status", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "DateSpan", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "Type", BW2Global.DataTypeEnum.tInteger)
 			Next
 
 			' The table starts with one empty row, which the first task fills.

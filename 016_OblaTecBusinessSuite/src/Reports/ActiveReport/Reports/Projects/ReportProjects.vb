@@ -22,7 +22,7 @@ Public Class DataProjectServiceSubreport
         ' A master table is created when none was fetched and given one row, so the currency ID
         ' below always has a row to land in.
         If Me.TableMaster Is Nothing Then Me.TableMaster = New Table 'via runtime
-        If Not Me.TableMaster.Columns.Exists("Base_Currency_ID") Then Me.TableMaster.Columns.Add("Base_Currency_ID", DataTypeEnum.Text)
+        If Not Me.TableMaster.Columns.Exists("Base_Currency_ID") Then Me.TableMaster.Columns.Add("Base_Currency_ID", DataTypeEnum.tString)
         If Me.TableMaster.RowCount = 0 Then Me.TableMaster.Rows.Add(1)
         ' Every master row receives the same base currency ID.
         For iRow = 0 To Me.TableMaster.RowCount - 1
@@ -37,7 +37,7 @@ Public Class DataProjectServiceSubreport
             If Me.TableDetail.Columns.Exists("Service_DateStart_Date") Then
                 serviceDateStartDateColIdx = Me.TableDetail.Columns("Service_DateStart_Date").Index
             Else
-                serviceDateStartDateColIdx = Me.TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.Date).Index
+                serviceDateStartDateColIdx = Me.TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.tDate).Index
             End If
 
             ' Copies Service_DateStart without its time part, so rows on the same day share one
@@ -76,7 +76,7 @@ Public Class DataProjectBaseReport
 
 	Protected Overrides Sub OnGettingData()
         If Me.TableMaster Is Nothing Then Me.TableMaster = New Table 'via runtime
-        If Not Me.TableMaster.Columns.Exists("Base_Currency_ID") Then Me.TableMaster.Columns.Add("Base_Currency_ID", DataTypeEnum.Text)
+        If Not Me.TableMaster.Columns.Exists("Base_Currency_ID") Then Me.TableMaster.Columns.Add("Base_Currency_ID", DataTypeEnum.tString)
         If Me.TableMaster.RowCount = 0 Then Me.TableMaster.Rows.Add(1)
         For iRow = 0 To Me.TableMaster.RowCount - 1
             Me.TableMaster.SetValue(iRow, "Base_Currency_ID", CurrencyCalculatorFactory.Instance.BaseCurrency.Id)
@@ -93,7 +93,7 @@ Public Class DataProjectBaseReport
             'BW2WBSCode will not have the correct WBS code value during design mode while the actual WBS code value to be generated at runtime
             'in order to preserve existing report layout (i.e. custom page break configurations), we must ensure that BW2WBSCode will always be available in this table
             If Not Me.TableDetail.Columns.Exists("BW2WBSCode") Then
-                Me.TableDetail.Columns.Add("BW2WBSCode", DataTypeEnum.Memo)
+                Me.TableDetail.Columns.Add("BW2WBSCode", DataTypeEnum.tString)
             End If
 
             Return
@@ -114,7 +114,7 @@ Public Class DataProjectBaseReport
             If Me.TableDetail.Columns.Exists("Service_DateStart_Date") Then
                 serviceDateStartDateColIdx = Me.TableDetail.Columns("Service_DateStart_Date").Index
             Else
-                serviceDateStartDateColIdx = Me.TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.Date).Index
+                serviceDateStartDateColIdx = Me.TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.tDate).Index
             End If
 
             For rowIdx = 0 To Me.TableDetail.RowCount - 1

@@ -44,15 +44,15 @@ Public Class DataDocumentAndDocumentItemBaseReport
         MyBase.AddRuntimeColumns()
 
         '... Runtime specific fields
-        If Not TableMaster.Columns.Exists("RuntimeAmountTotalsIncl") Then Me.TableMaster.Columns.Add("RuntimeAmountTotalsIncl", DataTypeEnum.Memo)
-        If Not TableMaster.Columns.Exists("RuntimeAmountTotalsExcl") Then Me.TableMaster.Columns.Add("RuntimeAmountTotalsExcl", DataTypeEnum.Memo)
-        If Not TableMaster.Columns.Exists("RuntimeAmountTotalDisplay") Then Me.TableMaster.Columns.Add("RuntimeAmountTotalDisplay", DataTypeEnum.Currency)
-        If Not TableMaster.Columns.Exists("RuntimeAmountCaption") Then Me.TableMaster.Columns.Add("RuntimeAmountCaption", DataTypeEnum.Memo)
-        If Not TableMaster.Columns.Exists("RuntimeTotalAmountCap") Then Me.TableMaster.Columns.Add("RuntimeTotalAmountCap", DataTypeEnum.Memo)
-        If Not TableMaster.Columns.Exists("RuntimeTaxesCodes") Then Me.TableMaster.Columns.Add("RuntimeTaxesCodes", DataTypeEnum.Memo)
-        If Not TableMaster.Columns.Exists("RuntimeTaxesPercents") Then Me.TableMaster.Columns.Add("RuntimeTaxesPercents", DataTypeEnum.Memo)
-        If Not TableMaster.Columns.Exists("RuntimeTaxesAmounts") Then Me.TableMaster.Columns.Add("RuntimeTaxesAmounts", DataTypeEnum.Memo)
-        If Not TableMaster.Columns.Exists("RuntimeTaxesCaptions") Then Me.TableMaster.Columns.Add("RuntimeTaxesCaptions", DataTypeEnum.Memo)
+        If Not TableMaster.Columns.Exists("RuntimeAmountTotalsIncl") Then Me.TableMaster.Columns.Add("RuntimeAmountTotalsIncl", DataTypeEnum.tString)
+        If Not TableMaster.Columns.Exists("RuntimeAmountTotalsExcl") Then Me.TableMaster.Columns.Add("RuntimeAmountTotalsExcl", DataTypeEnum.tString)
+        If Not TableMaster.Columns.Exists("RuntimeAmountTotalDisplay") Then Me.TableMaster.Columns.Add("RuntimeAmountTotalDisplay", DataTypeEnum.tDecimal)
+        If Not TableMaster.Columns.Exists("RuntimeAmountCaption") Then Me.TableMaster.Columns.Add("RuntimeAmountCaption", DataTypeEnum.tString)
+        If Not TableMaster.Columns.Exists("RuntimeTotalAmountCap") Then Me.TableMaster.Columns.Add("RuntimeTotalAmountCap", DataTypeEnum.tString)
+        If Not TableMaster.Columns.Exists("RuntimeTaxesCodes") Then Me.TableMaster.Columns.Add("RuntimeTaxesCodes", DataTypeEnum.tString)
+        If Not TableMaster.Columns.Exists("RuntimeTaxesPercents") Then Me.TableMaster.Columns.Add("RuntimeTaxesPercents", DataTypeEnum.tString)
+        If Not TableMaster.Columns.Exists("RuntimeTaxesAmounts") Then Me.TableMaster.Columns.Add("RuntimeTaxesAmounts", DataTypeEnum.tString)
+        If Not TableMaster.Columns.Exists("RuntimeTaxesCaptions") Then Me.TableMaster.Columns.Add("RuntimeTaxesCaptions", DataTypeEnum.tString)
 
         ' Writes into the tax columns above, so it must run after they are added.
         FillTaxesRuntimeProperties(False)
@@ -63,14 +63,14 @@ Public Class DataDocumentAndDocumentItemBaseReport
             ' columns.
             TableUtilities.UpdateLevelOrder(TableDetail, "PurchaseDocumentItem_ID", "PurchaseDocumentItem_Parent_PurchaseDocumentItem_ID")
 
-            TableDetail.Columns.Add("BW2WBSCode", DataTypeEnum.Memo)
-            TableDetail.Columns.Add("BW2WBSCode_SortKey", DataTypeEnum.Currency)
+            TableDetail.Columns.Add("BW2WBSCode", DataTypeEnum.tString)
+            TableDetail.Columns.Add("BW2WBSCode_SortKey", DataTypeEnum.tDecimal)
 
             ' Computed only when the fetched data has no such column: net amount plus tax, per
             ' row.
             If Not TableDetail.Columns.Exists("PurchaseDocumentItem_AmountTotal") Then
                 'amount with tax
-                TableDetail.Columns.Add("PurchaseDocumentItem_AmountTotal", DataTypeEnum.Currency)
+                TableDetail.Columns.Add("PurchaseDocumentItem_AmountTotal", DataTypeEnum.tDecimal)
                 For iRow As Integer = 0 To TableDetail.RowCount - 1
                     TableDetail.SetValue(iRow, "PurchaseDocumentItem_AmountTotal", CDec(TableDetail.GetValue(iRow, "PurchaseDocumentItem_Amount")) + CDec(TableDetail.GetValue(iRow, "PurchaseDocumentItem_AmountTax")))
                 Next
@@ -93,7 +93,7 @@ Public Class DataDocumentAndDocumentItemBaseReport
             Dim aryToSumColum() As String = {"PurchaseDocumentItem_AmountDisplay", "PurchaseDocumentItem_AmountTax", "PurchaseDocumentItem_Amount", "PurchaseDocumentItem_AmountTotal"}
             For Each ColumName In aryToSumColum
                 'Add simulated column with WBS Grouping
-                TableDetail.Columns.Add(ColumName & "Sum", DataTypeEnum.Currency)
+                TableDetail.Columns.Add(ColumName & "Sum", DataTypeEnum.tDecimal)
                 'Get grouping sums
                 Dim oHash As New System.Collections.Hashtable
                 For iRow = 0 To TableDetail.RowCount - 1

@@ -105,15 +105,15 @@ Namespace Reports.ActiveReport.Reports.Purchase
     ''' and they are added to the table in AddRuntimeColumns.
     ''' </summary>
     Private Shared ReadOnly RuntimeFields As (Column As String, Type As DataTypeEnum)() = {
-      ("RuntimeAccount", DataTypeEnum.Text),
-      ("RuntimeAccountContactName", DataTypeEnum.Text),
-      ("RuntimeSalutation", DataTypeEnum.Text),
-      ("Runtime_TitleAndNumber", DataTypeEnum.Text),
-      ("RuntimeCompanyTextCaption1", DataTypeEnum.Text),
-      ("RuntimeCompanyTextCaption2", DataTypeEnum.Text),
-      ("RuntimeCompanyTextDescription1", DataTypeEnum.Text),
-      ("RuntimeCompanyTextDescription2", DataTypeEnum.Text),
-      ("RuntimeCompanyPictureDocumentId1", DataTypeEnum.DocumentID)
+      ("RuntimeAccount", DataTypeEnum.tString),
+      ("RuntimeAccountContactName", DataTypeEnum.tString),
+      ("RuntimeSalutation", DataTypeEnum.tString),
+      ("Runtime_TitleAndNumber", DataTypeEnum.tString),
+      ("RuntimeCompanyTextCaption1", DataTypeEnum.tString),
+      ("RuntimeCompanyTextCaption2", DataTypeEnum.tString),
+      ("RuntimeCompanyTextDescription1", DataTypeEnum.tString),
+      ("RuntimeCompanyTextDescription2", DataTypeEnum.tString),
+      ("RuntimeCompanyPictureDocumentId1", DataTypeEnum.tLong)
       }
 
     ''' <summary>

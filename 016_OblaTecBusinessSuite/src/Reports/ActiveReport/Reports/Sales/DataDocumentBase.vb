@@ -18,16 +18,16 @@ Namespace Reports.ActiveReport.Reports.Sales
         ''' </summary>
         Private Shared ReadOnly RuntimeFields As (String, DataTypeEnum)() _
             = {
-                ("RuntimeAccount", DataTypeEnum.String),
-                ("RuntimeBillingAccount", DataTypeEnum.String),
-                ("RuntimeAccountContactName", DataTypeEnum.String),
-                ("RuntimeSalutation", DataTypeEnum.String),
-                ("Runtime_TitleAndNumber", DataTypeEnum.String),
-                ("RuntimeCompanyTextCaption1", DataTypeEnum.String),
-                ("RuntimeCompanyTextCaption2", DataTypeEnum.String),
-                ("RuntimeCompanyTextDescription1", DataTypeEnum.String),
-                ("RuntimeCompanyTextDescription2", DataTypeEnum.String),
-                ("RuntimeCompanyPictureDocumentId1", DataTypeEnum.Int64)
+                ("RuntimeAccount", DataTypeEnum.tString),
+                ("RuntimeBillingAccount", DataTypeEnum.tString),
+                ("RuntimeAccountContactName", DataTypeEnum.tString),
+                ("RuntimeSalutation", DataTypeEnum.tString),
+                ("Runtime_TitleAndNumber", DataTypeEnum.tString),
+                ("RuntimeCompanyTextCaption1", DataTypeEnum.tString),
+                ("RuntimeCompanyTextCaption2", DataTypeEnum.tString),
+                ("RuntimeCompanyTextDescription1", DataTypeEnum.tString),
+                ("RuntimeCompanyTextDescription2", DataTypeEnum.tString),
+                ("RuntimeCompanyPictureDocumentId1", DataTypeEnum.tLong)
             }
 
         Protected Overrides Sub OnAfterAddDataFields()

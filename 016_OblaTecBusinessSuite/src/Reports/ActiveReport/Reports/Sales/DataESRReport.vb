@@ -46,16 +46,16 @@ Public Class DataESRReport
   ''' </summary>
   Protected Overrides Sub OnAfterGetData()
     MyBase.OnAfterGetData()
-    TableMaster.Columns.Add("RuntimeCodeLineShort", DataTypeEnum.VarChar)
-    TableMaster.Columns.Add("RuntimeCodeLineLong", DataTypeEnum.VarChar)
-    TableMaster.Columns.Add("RuntimeCodeMember", DataTypeEnum.VarChar)
-    TableMaster.Columns.Add("RuntimeAmountBeforePoint", DataTypeEnum.VarChar)
-    TableMaster.Columns.Add("RuntimeAmountAfterPoint", DataTypeEnum.VarChar)
-    TableMaster.Columns.Add("RuntimeCompanyLine", DataTypeEnum.VarChar)
-    TableMaster.Columns.Add("RuntimeCompanySite_CountryPLZCity", DataTypeEnum.VarChar)
-    TableMaster.Columns.Add("RuntimeCompanySite_Phone", DataTypeEnum.VarChar)
-    TableMaster.Columns.Add("RuntimeCompanySite_Fax", DataTypeEnum.VarChar)
-    TableMaster.Columns.Add("RuntimeText", DataTypeEnum.VarChar)
+    TableMaster.Columns.Add("RuntimeCodeLineShort", DataTypeEnum.tString)
+    TableMaster.Columns.Add("RuntimeCodeLineLong", DataTypeEnum.tString)
+    TableMaster.Columns.Add("RuntimeCodeMember", DataTypeEnum.tString)
+    TableMaster.Columns.Add("RuntimeAmountBeforePoint", DataTypeEnum.tString)
+    TableMaster.Columns.Add("RuntimeAmountAfterPoint", DataTypeEnum.tString)
+    TableMaster.Columns.Add("RuntimeCompanyLine", DataTypeEnum.tString)
+    TableMaster.Columns.Add("RuntimeCompanySite_CountryPLZCity", DataTypeEnum.tString)
+    TableMaster.Columns.Add("RuntimeCompanySite_Phone", DataTypeEnum.tString)
+    TableMaster.Columns.Add("RuntimeCompanySite_Fax", DataTypeEnum.tString)
+    TableMaster.Columns.Add("RuntimeText", DataTypeEnum.tString)
 
     Dim bankAccountNumber As String = ""
     Dim documentNumber As String = ""

@@ -34,7 +34,7 @@ Namespace Reports.ActiveReport.Reports.Sales
       MyBase.OnAfterGetData()
       ' The column is added before the row check, so the RuntimeText binding exists even when
       ' there is no row.
-      TableMaster.Columns.Add("RuntimeText", DataTypeEnum.Text)
+      TableMaster.Columns.Add("RuntimeText", DataTypeEnum.tString)
 
       ' RuntimeText stays empty when the business item has no Runtime_Text property.
       If TableMaster IsNot Nothing AndAlso TableMaster.RowCount > 0 AndAlso ReportEngine.BusinessItem.Properties.Exists("Runtime_Text") Then

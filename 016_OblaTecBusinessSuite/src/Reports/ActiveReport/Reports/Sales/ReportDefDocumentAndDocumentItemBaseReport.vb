@@ -58,31 +58,31 @@ Namespace Reports.ActiveReport.Reports.Sales
             MyBase.AddRuntimeColumns()
 
             If Not TableMaster.Columns.Exists("RuntimeAmountTotalsIncl") Then
-                TableMaster.Columns.Add("RuntimeAmountTotalsIncl", DataTypeEnum.String)
+                TableMaster.Columns.Add("RuntimeAmountTotalsIncl", DataTypeEnum.tString)
             End If
             If Not TableMaster.Columns.Exists("RuntimeAmountTotalsExcl") Then
-                TableMaster.Columns.Add("RuntimeAmountTotalsExcl", DataTypeEnum.String)
+                TableMaster.Columns.Add("RuntimeAmountTotalsExcl", DataTypeEnum.tString)
             End If
             If Not TableMaster.Columns.Exists("RuntimeAmountTotalDisplay") Then
-                TableMaster.Columns.Add("RuntimeAmountTotalDisplay", DataTypeEnum.Decimal)
+                TableMaster.Columns.Add("RuntimeAmountTotalDisplay", DataTypeEnum.tDecimal)
             End If
             If Not TableMaster.Columns.Exists("RuntimeAmountCaption") Then
-                TableMaster.Columns.Add("RuntimeAmountCaption", DataTypeEnum.String)
+                TableMaster.Columns.Add("RuntimeAmountCaption", DataTypeEnum.tString)
             End If
             If Not TableMaster.Columns.Exists("RuntimeTotalAmountCap") Then
-                TableMaster.Columns.Add("RuntimeTotalAmountCap", DataTypeEnum.String)
+                TableMaster.Columns.Add("RuntimeTotalAmountCap", DataTypeEnum.tString)
             End If
             If Not TableMaster.Columns.Exists("RuntimeTaxesCodes") Then
-                TableMaster.Columns.Add("RuntimeTaxesCodes", DataTypeEnum.String)
+                TableMaster.Columns.Add("RuntimeTaxesCodes", DataTypeEnum.tString)
             End If
             If Not TableMaster.Columns.Exists("RuntimeTaxesPercents") Then
-                TableMaster.Columns.Add("RuntimeTaxesPercents", DataTypeEnum.String)
+                TableMaster.Columns.Add("RuntimeTaxesPercents", DataTypeEnum.tString)
             End If
             If Not TableMaster.Columns.Exists("RuntimeTaxesAmounts") Then
-                TableMaster.Columns.Add("RuntimeTaxesAmounts", DataTypeEnum.String)
+                TableMaster.Columns.Add("RuntimeTaxesAmounts", DataTypeEnum.tString)
             End If
             If Not TableMaster.Columns.Exists("RuntimeTaxesCaptions") Then
-                TableMaster.Columns.Add("RuntimeTaxesCaptions", DataTypeEnum.String)
+                TableMaster.Columns.Add("RuntimeTaxesCaptions", DataTypeEnum.tString)
             End If
 
             ' False leaves 0% tax codes out of the tax lines, but their display amounts still
@@ -94,14 +94,14 @@ Namespace Reports.ActiveReport.Reports.Sales
                 TableUtilities.UpdateLevelOrder(TableDetail, "SalesDocumentItem_ID", "SalesDocumentItem_Parent_SalesDocumentItem_ID")
 
                 ' Add WBS Code column
-                TableDetail.Columns.Add("BW2WBSCode", DataTypeEnum.String)
+                TableDetail.Columns.Add("BW2WBSCode", DataTypeEnum.tString)
                 ' Add WBS Sort key column
-                TableDetail.Columns.Add("BW2WBSCode_SortKey", DataTypeEnum.Decimal)
+                TableDetail.Columns.Add("BW2WBSCode_SortKey", DataTypeEnum.tDecimal)
 
                 ' Derived only when the query did not supply it: an Amount of 100.00 with an
                 ' AmountTax of 7.70 gives 107.70.
                 If Not TableDetail.Columns.Exists("SalesDocumentItem_AmountTotal") Then
-                    TableDetail.Columns.Add("SalesDocumentItem_AmountTotal", DataTypeEnum.Decimal)
+                    TableDetail.Columns.Add("SalesDocumentItem_AmountTotal", DataTypeEnum.tDecimal)
                     For lRowIndex = 0 To TableDetail.RowCount - 1
                         TableDetail.SetValue(lRowIndex, "SalesDocumentItem_AmountTotal", CType(TableDetail.GetValue(lRowIndex, "SalesDocumentItem_Amount"), Decimal) + CType(TableDetail.GetValue(lRowIndex, "SalesDocumentItem_AmountTax"), Decimal))
                     Next
@@ -109,7 +109,7 @@ Namespace Reports.ActiveReport.Reports.Sales
 
                 ' Items excluded from the sum contribute 0 here instead of their display amount.
                 If Not TableDetail.Columns.Exists("SalesDocumentItem_IncludeInSum_AmountDisplay") Then
-                    TableDetail.Columns.Add("SalesDocumentItem_IncludeInSum_AmountDisplay", DataTypeEnum.Decimal)
+                    TableDetail.Columns.Add("SalesDocumentItem_IncludeInSum_AmountDisplay", DataTypeEnum.tDecimal)
                     For lRowIndex = 0 To TableDetail.RowCount - 1
                         If CBool(TableDetail.GetValue(lRowIndex, "SalesDocumentItem_IncludeInSum")) Then
                             TableDetail.SetValue(lRowIndex, "SalesDocumentItem_IncludeInSum_AmountDisplay", CDec(TableDetail.GetValue(lRowIndex, "SalesDocumentItem_AmountDisplay")))
@@ -136,7 +136,7 @@ Namespace Reports.ActiveReport.Reports.Sales
                 Dim SubTotalRowIndices As New List(Of String)
                 Dim lProperties() As String = {"SalesDocumentItem_AmountDisplay", "SalesDocumentItem_AmountTax", "SalesDocumentItem_Amount", "SalesDocumentItem_AmountTotal"}
                 For Each lProperty In lProperties
-                    TableDetail.Columns.Add(lProperty & "Sum", DataTypeEnum.Decimal)
+                    TableDetail.Columns.Add(lProperty & "Sum", DataTypeEnum.tDecimal)
 
                     ' Built again for each property and keyed by every prefix of a WBS code. A row
                     ' "1.2.3" worth 50 adds 50 to "1", "1.2" and "1.2.3". CDec of a missing entry

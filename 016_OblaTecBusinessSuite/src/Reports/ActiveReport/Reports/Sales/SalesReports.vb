@@ -163,12 +163,12 @@ Namespace Reports.ActiveReport.Reports.Sales
       ' Columns are added even when there are no rows, so layout bindings always resolve.
       For Each runtimeColumn As String In RuntimeColumns
         If Not TableMaster.Columns.Exists(runtimeColumn) Then
-          TableMaster.Columns.Add(runtimeColumn, DataTypeEnum.Text)
+          TableMaster.Columns.Add(runtimeColumn, DataTypeEnum.tString)
         End If
       Next
 
       If Not TableMaster.Columns.Exists(AmountTotalColumnName) Then
-        TableMaster.Columns.Add(AmountTotalColumnName, DataTypeEnum.Decimal)
+        TableMaster.Columns.Add(AmountTotalColumnName, DataTypeEnum.tDecimal)
       End If
 
       If TableMaster.RowCount = 0 Then

@@ -34,7 +34,7 @@ Namespace Reports.ActiveReport.Reports.Services
             If Me.TableMaster Is Nothing Then Me.TableMaster = New Table()
 
             If Not Me.TableMaster.Columns.Exists("Base_Currency_ID") Then
-                Me.TableMaster.Columns.Add("Base_Currency_ID", DataTypeEnum.Int64)
+                Me.TableMaster.Columns.Add("Base_Currency_ID", DataTypeEnum.tLong)
             End If
             ' One empty row is added so the layout still gets Base_Currency_ID when the query
             ' returned nothing.
@@ -56,7 +56,7 @@ Namespace Reports.ActiveReport.Reports.Services
                 Else
                     ' Created on the first run and reused afterwards, so a repeated call adds no
                     ' duplicate column.
-                    dateStartWithoutTimeColumnIndex = Me.TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.[DateTime]).Index
+                    dateStartWithoutTimeColumnIndex = Me.TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.tDate).Index
                 End If
                 For row As Int32 = 0 To Me.TableDetail.RowCount - 1
                     ' Drops the time part so rows can be grouped by day. For example, 09:30 on a

@@ -48,7 +48,7 @@ Namespace Reports.ActiveReport.Reports.Services
                 If TableDetail.Columns.Exists("Service_DateStart_Date") = True Then
                     DSD = TableDetail.Columns.Column("Service_DateStart_Date").Index
                 Else
-                    DSD = TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.DateTime).Index
+                    DSD = TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.tDate).Index
                 End If
                 For i As Int32 = 0 To TableDetail.RowCount - 1
                     ' Keeps the date and drops the time, so rows group by day.

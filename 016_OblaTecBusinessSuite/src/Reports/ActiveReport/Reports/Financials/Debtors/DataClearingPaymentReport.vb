@@ -17,7 +17,7 @@ Namespace Reports.ActiveReport.Reports.Financials.Debtors
             MyBase.OnAfterGetData()
 
             If TableDetail.Columns.Exists("Runtime_InvoiceNumbers") = False Then
-                TableDetail.Columns.Add("Runtime_InvoiceNumbers", BW2Global.DataTypeEnum.Text)
+                TableDetail.Columns.Add("Runtime_InvoiceNumbers", BW2Global.DataTypeEnum.tString)
             End If
 
             If TableDetail IsNot Nothing AndAlso TableDetail.RowCount > 0 Then
