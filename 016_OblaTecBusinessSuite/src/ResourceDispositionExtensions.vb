@@ -9,6 +9,10 @@ Imports Nortavex.Business.ResourceDisposition
 Imports System.Runtime.CompilerServices
 Imports System.Text
 
+' In a namespace of its own: as a module of the root namespace its two Format functions hid
+' Microsoft.VisualBasic's Format(value, pattern) from every file of this part.
+Namespace Extensions
+
 ''' <summary>
 ''' Extension methods for resource disposition check.
 ''' </summary>
@@ -126,3 +130,5 @@ Public Module ResourceDispositionExtensions
 #End Region
 
 End Module
+
+End Namespace

@@ -51,7 +51,7 @@ Public Class ItemWorkCalendar
             ' The user may accept an overallocation. Declining cancels the save.
             Dim overalloc As Overallocation = empDisp.ValidateWorkCalendarAssignmentCreate(calAsg)
             If overalloc IsNot Nothing Then
-                If (Not ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, overalloc)) Then Throw New Exception("Operation cancelled")
+                If (Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, overalloc)) Then Throw New Exception("Operation cancelled")
             End If
         Catch ex As AmbiguousCalendarAssignmentException
             Throw New BW2Browser.BusinessObjects.BW2CancelledException(BW2Browser.LocalizableMessageTranslator.Translate(ex.LocalizableMessage), Nothing)
@@ -83,7 +83,7 @@ Public Class ItemWorkCalendar
 
             Dim overalloc As Overallocation = empDisp.ValidateWorkCalendarAssignmentDelete(calAsg)
             If overalloc IsNot Nothing Then
-                If (Not ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(BOI.Portal.Application.StartItem, overalloc)) Then Throw New BW2Browser.BusinessObjects.BW2CancelledByUserException("User cancelled", Nothing)
+                If (Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(BOI.Portal.Application.StartItem, overalloc)) Then Throw New BW2Browser.BusinessObjects.BW2CancelledByUserException("User cancelled", Nothing)
             End If
         Catch ex As Nortavex.LocalizableException
             ' Declining to continue throws a user cancel, which stops the delete.

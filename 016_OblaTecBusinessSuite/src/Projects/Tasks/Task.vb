@@ -259,7 +259,7 @@ Namespace Projects.Tasks
 					Dim employeeDispositionService = EmployeeDispositionFactory.Instance
 					Try
 						Dim overallocations = employeeDispositionService.ValidateTasks(taskDataToValidate)
-						If overallocations IsNot Nothing AndAlso overallocations.Count > 0 AndAlso Not ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, overallocations) Then
+						If overallocations IsNot Nothing AndAlso overallocations.Count > 0 AndAlso Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, overallocations) Then
 							' This is raised as a plain exception, so the catch below wraps it
 							' into a BW2CancelledException.
 							Throw New Exception("Operation cancelled")
