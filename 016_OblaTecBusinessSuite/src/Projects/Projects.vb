@@ -74,7 +74,7 @@ Namespace Projects.Tasks
                         ' period with these hours.
                         Dim overallocation = disposition.ValidateEmployeeAssignment(New TaskInfo(Me.Parent.ID, startDate, endDate), employeeId, TimeSpan.FromHours(hours))
                         If overallocation IsNot Nothing Then
-                            If Not Me.ShowOverallocationWarningAndContinue(overallocation) Then
+                            If Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, overallocation) Then
                                 ' Declining the warning ends up in the general Catch below. It
                                 ' leaves as a BW2CancelledException whose message ends in
                                 ' "Operation cancelled".

@@ -33,7 +33,7 @@ Public Class WorkCalendarAdditionalWorkTime
                     If Overallocations IsNot Nothing AndAlso Overallocations.Count > 0 Then
                         ' A refusal throws a plain Exception, which neither Catch handles, so it
                         ' aborts the save without a second prompt.
-                        If Not ShowOverallocationWarningAndContinue(Me, Overallocations) Then Throw New Exception("Operation cancelled")
+                        If Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, Overallocations) Then Throw New Exception("Operation cancelled")
                     End If
                 End If
             Catch ex As BW2CancelledException
@@ -75,7 +75,7 @@ Public Class WorkCalendarAdditionalWorkTime
                 If overallocations IsNot Nothing AndAlso overallocations.Count > 0 Then
                     ' Overallocations caused by removing the extra time are shown, and the user
                     ' may cancel.
-                    If Not ShowOverallocationWarningAndContinue(BOI.Portal.Application.StartItem, overallocations) Then Throw New BW2CancelledByUserException("User cancelled", Nothing)
+                    If Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(BOI.Portal.Application.StartItem, overallocations) Then Throw New BW2CancelledByUserException("User cancelled", Nothing)
                 End If
             Catch ex As LocalizableException
                 Dim message = OblaTec.BW2Browser.LocalizableMessageTranslator.Translate(ex.LocalizableMessage) & " " & LocalizableMessageTranslator.Translate(New LocalizableMessage("ContinueAnyway")) & "?"

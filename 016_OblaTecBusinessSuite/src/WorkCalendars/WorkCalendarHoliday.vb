@@ -25,7 +25,7 @@ Namespace WorkCalendars
 					End If
 
 					Dim overallocations = employeeWorkCalendar.ValidateHoliday(workCalendarOld, workCalendarNew, dateStartOld, dateStartNew)
-					If Not overallocations Is Nothing AndAlso overallocations.Count > 0 AndAlso Not ShowOverallocationWarningAndContinue(Me, overallocations) Then Throw New Exception("Operation cancelled")
+					If Not overallocations Is Nothing AndAlso overallocations.Count > 0 AndAlso Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, overallocations) Then Throw New Exception("Operation cancelled")
 				Catch ex As BW2CancelledException
 					Throw
 				Catch ex As Nortavex.LocalizableException

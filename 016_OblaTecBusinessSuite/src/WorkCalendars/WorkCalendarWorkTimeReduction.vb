@@ -44,7 +44,7 @@ Public Class WorkCalendarWorkTimeReduction
                     If Overallocations IsNot Nothing AndAlso Overallocations.Count > 0 Then
                         ' A refusal throws a plain Exception, which the Catch blocks below do not
                         ' handle, so it aborts the save.
-                        If Not ShowOverallocationWarningAndContinue(Me, Overallocations) Then Throw New Exception("Operation cancelled")
+                        If Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, Overallocations) Then Throw New Exception("Operation cancelled")
                     End If
                 End If
             Catch ex As BW2CancelledException

@@ -5,7 +5,6 @@ Imports OblaTec.BW2Browser.Controls
 Imports OblaTec.BW2Browser.Database
 Imports OblaTec.BW2Browser.Forms
 Imports OblaTec.BW2Browser.Infos
-Imports OblaTec.BW2Browser.Portals
 Imports Nortavex
 Imports Nortavex.Business
 Namespace SalesPurchaseBase.Documents
