@@ -44,7 +44,7 @@ Public Class WorkCalendarWorkTimeReduction
                     If Overallocations IsNot Nothing AndAlso Overallocations.Count > 0 Then
                         ' A refusal throws a plain Exception, which the Catch blocks below do not
                         ' handle, so it aborts the save.
-                        If Not ShowOverallocationWarningAndContinue(Me, Overallocations) Then Throw New Exception("Operation cancelled")
+                        If Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, Overallocations) Then Throw New Exception("Operation cancelled")
                     End If
                 End If
             Catch ex As BW2CancelledException
@@ -84,7 +84,7 @@ Public Class WorkCalendarWorkTimeReduction
             If DeleteInfo.Portal.Application.Interactive Then
                 Dim msg As String = OblaTec.BW2Browser.LocalizableMessageTranslator.Translate(oEx.LocalizableMessage) & " " & LocalizableMessageTranslator.Translate(New LocalizableMessage("ContinueAnyway")) & "?"
 
-                If OblaTec.BW2Browser.Application.MsgBox(OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.Confirm, Nothing, "") <> MessageBoxButton.Yes Then
+                If OblaTec.BW2Browser.Application.MsgBox(OblaTec.BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.YesNo, Nothing, "") <> MessageBoxButton.Yes Then
                     Throw New BW2CancelledByUserException("User cancelled", Nothing)
                 Else
                     DeleteInfo.Portal.Trace.Log(oEx, DeleteInfo)
