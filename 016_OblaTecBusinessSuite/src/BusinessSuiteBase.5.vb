@@ -22,13 +22,13 @@ Partial Public Class BusinessSuiteBase
 
         Dim dummy As MessageBoxButton
         Dim ids() As Long
-        ids = Me.BrowseMultiSelect(OblaTec.BW2Browser.BusinessObjects.Constants.BusinessObjects.Document.Guid)
+        ids = Me.BrowseMultiSelect(Nortavex.Business.Constants.DocumentManagement.Objects.Document.Guid)
 
         If dummy <> MessageBoxButton.Cancel AndAlso ids.Length > 0 Then
             ' Existing links are read once, before the loop. Ids that already have a link row
             ' are skipped, and existing links are left unchanged.
             Dim t As Table = Me.Portal.GetTable(sql:="SELECT DocumentLink_Document_ID FROM terpDocumentsLinks WHERE DocumentLink_Item_ID=" & Me.ID)
-            Dim documentLinkBOID As Long = Me.Portal.GetItemIDbyGUID(OblaTec.BW2Browser.BusinessObjects.Constants.BusinessObjects.DocumentLink.Guid)
+            Dim documentLinkBOID As Long = Me.Portal.GetItemIDbyGUID(Nortavex.Business.Constants.DocumentManagement.Objects.DocumentLink.Guid)
 
             Using dbscript As OblaTec.BW2Browser.Database.DBScript = Me.Portal.CreateDBScript
                 ' Every copy and link for this selection goes into one transaction. Nothing is

@@ -57,6 +57,19 @@ namespace Nortavex.Business
         }
 
         /// <summary>
+        /// A property of a business object (its column), by name.
+        /// </summary>
+        public class PropertyNameInfo
+        {
+            public readonly string Name;
+
+            public PropertyNameInfo(string name)
+            {
+                Name = name;
+            }
+        }
+
+        /// <summary>
         /// Info for a BusinessObjectGroup. The membership queries read the portal's configuration
         /// on every call, so they are never cached here.
         /// </summary>
@@ -738,6 +751,18 @@ namespace Nortavex.Business
         /// </summary>
         public static class Sales
         {
+            /// <summary>
+            /// Properties of sales documents and their items.
+            /// </summary>
+            public static class Properties
+            {
+                public static readonly PropertyNameInfo DocumentStatusDimensionId = new PropertyNameInfo("SalesDocument_Status_Dimension_ID");
+                public static readonly PropertyNameInfo DocumentEditStatusDimensionId = new PropertyNameInfo("SalesDocument_Edit_Status_Dimension_ID");
+                public static readonly PropertyNameInfo ItemId = new PropertyNameInfo("SalesDocumentItem_ID");
+                public static readonly PropertyNameInfo ItemDocumentId = new PropertyNameInfo("SalesDocumentItem_SalesDocument_ID");
+                public static readonly PropertyNameInfo ItemParentItemId = new PropertyNameInfo("SalesDocumentItem_Parent_SalesDocumentItem_ID");
+                public static readonly PropertyNameInfo ItemNodeOrder = new PropertyNameInfo("SalesDocumentItem_NodeOrder");
+            }
             public static class Objects
             {
                 public static readonly Nortavex.Business.Constants.Info Contract = new Nortavex.Business.Constants.Info("e90fcafb-d9c3-4dd9-b7ba-af73799dece6");

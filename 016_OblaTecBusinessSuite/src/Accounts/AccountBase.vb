@@ -96,7 +96,7 @@ Public Class AccountBase
 
 	<CallableAction(BW2Browser.BusinessObjects.CallableActionMode.None)>
 	Public Sub GetSearchData()
-		If Not Nortavex.Accounts.Search.AccountSearch.CheckSearchProviders() Then
+		If Not OblaTec.BusinessSuite.Accounts.AccountSearch.CheckSearchProviders() Then
 			MsgBox("NoAddressSearchProviders", "Prime", BW2Browser.Forms.MessageBoxStyle.Information, CType(0, BW2Browser.Forms.MessageBoxButtonStyle), Nothing, "")
 			Return
 		End If

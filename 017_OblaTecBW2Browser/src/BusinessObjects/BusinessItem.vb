@@ -18,6 +18,11 @@ Namespace BusinessObjects
         Implements IControlDataProvider
 
         ''' <summary>
+        ''' The id of no item, e.g. a grid's selected item id when no row is selected.
+        ''' </summary>
+        Public Const NULL_ID As Long = 0
+
+        ''' <summary>
         ''' Shared, so one provider serves every BusinessItem in the process.
         ''' </summary>
         Public Shared DimensionDataProvider As IDimensionDataProvider

@@ -751,10 +751,10 @@ Public Class SingleDocument
             Return
         End If
 
-        If Nortavex.Business.TaxCalculator.IsInclusive(Me.TaxcodeId) Then
-            Properties("Runtime_AmountTax").Value = Nortavex.Business.TaxCalculator.GetTaxGross(Me.TaxcodeId, net)
+        If TaxCalculator.IsInclusive(Me.TaxcodeId) Then
+            Properties("Runtime_AmountTax").Value = TaxCalculator.GetTaxGross(Me.TaxcodeId, net)
         Else
-            Properties("Runtime_AmountTax").Value = Nortavex.Business.TaxCalculator.GetTaxNet(Me.TaxcodeId, net)
+            Properties("Runtime_AmountTax").Value = TaxCalculator.GetTaxNet(Me.TaxcodeId, net)
         End If
     End Sub
 
@@ -918,7 +918,7 @@ Public Class SingleDocument
                 bi.Properties("FinancialDocumentItem_AmountDisplay").Value = Properties("Runtime_AmountDisplay").Value
             Else
                 bi.Properties("FinancialDocumentItem_Taxcode_ID").Value = Nothing
-                If Properties("Runtime_Taxcode_ID").IsEmpty OrElse Nortavex.Business.TaxCalculator.IsInclusive(Me.TaxcodeId) Then
+                If Properties("Runtime_Taxcode_ID").IsEmpty OrElse TaxCalculator.IsInclusive(Me.TaxcodeId) Then
                     bi.Properties("FinancialDocumentItem_AmountDisplay").Value = Properties("Runtime_AmountDisplay").Value
                 Else
                     bi.Properties("FinancialDocumentItem_AmountDisplay").Value = CDec(Properties("Runtime_AmountDisplay").Value) + CDec(Properties("Runtime_AmountTax").Value)
@@ -939,7 +939,7 @@ Public Class SingleDocument
                 bi.Properties("FinancialDocumentItem_AmountDisplay").Value = Properties("Runtime_AmountDisplay").Value
             Else
                 bi.Properties("FinancialDocumentItem_Taxcode_ID").Value = Nothing
-                If Properties("Runtime_Taxcode_ID").IsEmpty OrElse Nortavex.Business.TaxCalculator.IsInclusive(Me.TaxcodeId) Then
+                If Properties("Runtime_Taxcode_ID").IsEmpty OrElse TaxCalculator.IsInclusive(Me.TaxcodeId) Then
                     bi.Properties("FinancialDocumentItem_AmountDisplay").Value = Properties("Runtime_AmountDisplay").Value
                 Else
                     bi.Properties("FinancialDocumentItem_AmountDisplay").Value = CDec(Properties("Runtime_AmountDisplay").Value) + CDec(Properties("Runtime_AmountTax").Value)
