@@ -1439,6 +1439,17 @@ Namespace Infos
             m_Settings(PropertyName) = If(PropertyValue, "")
         End Sub
 
+        ''' <summary>
+        ''' The setting at the portal level, the level without a computer.
+        ''' </summary>
+        Public Function GetPlattformSetting(ByVal PropertyName As String) As String
+            Return GetPlattformSetting(PropertyName, PlattformSettingLevel.Portal)
+        End Function
+
+        Public Sub SetPlattformSetting(ByVal PropertyName As String, ByVal PropertyValue As String)
+            SetPlattformSetting(PropertyName, PlattformSettingLevel.Portal, PropertyValue)
+        End Sub
+
         Private ReadOnly Property Path() As String
             <DebuggerStepThrough()>
             Get

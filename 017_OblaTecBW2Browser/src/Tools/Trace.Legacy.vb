@@ -40,7 +40,7 @@ Public Class Trace
     ''' <summary>Logs the specified line.</summary>
     ''' <param name="line">A line to log.</param>
     ''' <param name="component">An object with additional information for the source of the reported event.</param>
-    Public Sub Log(ByVal line As String, ByVal component As Object)
+    Public Sub Log(ByVal line As String, Optional ByVal component As Object = Nothing)
         m_TraceSource.TraceEvent(TraceEventType.Information, 1, line)
     End Sub
 
@@ -53,7 +53,7 @@ Public Class Trace
     ''' <summary>Logs the specified error.</summary>
     ''' <param name="ex">An error to log.</param>
     ''' <param name="component">An object with additional information for the source of the error.</param>
-    Public Sub Log(ByVal ex As Exception, ByVal component As Object)
+    Public Sub Log(ByVal ex As Exception, Optional ByVal component As Object = Nothing)
         m_TraceSource.TraceEvent(TraceEventType.Error, 1, GetLegacyLogEntryString(ex.Message, ex.StackTrace, component))
     End Sub
 
