@@ -156,7 +156,7 @@ Public Class AccountRelatedBase
             If targetBoid = Constants.Accounts.Objects.Account.Id Then
                 tartgetType = CampaignTargetType.Account
             ElseIf targetBoid = Constants.Accounts.Objects.Contact.Id Then
-                tartgetType = CampaignTargetType.Contact
+                tartgetType = CampaignTargetType.AccountContact
             Else
                 Exit Sub
             End If

@@ -76,19 +76,19 @@ Partial Public Class BusinessSuiteBase
                                     FillDocumentInfoFieldsWithEmptyValues(di)
                                 Else
                                     ' lAccountContactID peut etre 0, alors si un champ Declination est rempli, la salutation n'est pas negative
-                                    Dim lout As String = bi.GetLetterSalutation(lAccountID, lAccountContactID, False, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                    Dim lout As String = bi.GetLetterSalutation(lAccountID, lAccountContactID, False, SalutationType.Letter, lExtractionLanguageID)
                                     ' Each call yields four fields: False/True for the
                                     ' personnel variant, combined with the generic form
                                     ' (letter fields) or the personal form (email fields).
                                     lout = If(lout, "")
                                     AddDocumentInfoField(di, "Function_GetLetterSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, True, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, True, SalutationType.Letter, lExtractionLanguageID)
                                     lout = If(lout, "")
                                     AddDocumentInfoField(di, "Function_GetLetterSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
-                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, False, SalutationType.Personal, lExtractionLanguageID)
+                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, False, SalutationType.Email, lExtractionLanguageID)
                                     lout = If(lout, "")
                                     AddDocumentInfoField(di, "Function_GetEmailSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, True, SalutationType.Personal, lExtractionLanguageID)
+                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, True, SalutationType.Email, lExtractionLanguageID)
                                     lout = If(lout, "")
                                     AddDocumentInfoField(di, "Function_GetEmailSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
                                 End If
@@ -106,16 +106,16 @@ Partial Public Class BusinessSuiteBase
                                     ' priorite Personne physique
                                     If PersonnelExists AndAlso lTargetPersonnelID <> 0 Then
                                         ' Document comportant le champ Personnel_ID
-                                        Dim lout As String = bi.GetLetterSalutation(lTargetPersonnelID, False, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                        Dim lout As String = bi.GetLetterSalutation(lTargetPersonnelID, False, SalutationType.Letter, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetLetterSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, True, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, True, SalutationType.Letter, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetLetterSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, False, SalutationType.Personal, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, False, SalutationType.Email, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetEmailSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, True, SalutationType.Personal, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, True, SalutationType.Email, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetEmailSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
                                     Else
@@ -125,16 +125,16 @@ Partial Public Class BusinessSuiteBase
                                 Else
                                     ' Cas utilisation des revendeurs : Le contact revendeur ne doit pas etre gere par contact revendeur mais directement par la Personne physique
                                     If PersonnelContactExists Then
-                                        Dim lout As String = bi.GetLetterSalutation(lPersonnelContactID, False, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                        Dim lout As String = bi.GetLetterSalutation(lPersonnelContactID, False, SalutationType.Letter, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetLetterSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lPersonnelContactID, True, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lPersonnelContactID, True, SalutationType.Letter, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetLetterSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lPersonnelContactID, False, SalutationType.Personal, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lPersonnelContactID, False, SalutationType.Email, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetEmailSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lPersonnelContactID, True, SalutationType.Personal, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lPersonnelContactID, True, SalutationType.Email, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetEmailSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
                                     Else
@@ -541,7 +541,7 @@ Partial Public Class BusinessSuiteBase
     Private Shared Function AreCommentsAvailable(ByVal ID As Long, ByVal BOInfo As BusinessObjectInfo) As Boolean
         ' Comments only apply to property-type objects, and never to the Comment object
         ' itself.
-        Return BOInfo.Type = BusinessObjectInfo.ObjectType.PropertyType AndAlso
+        Return BOInfo.Type = BusinessObjectInfo.ObjectType.Databound AndAlso
                BOInfo.GUID <> Nortavex.Business.Constants.Common.Objects.Comment.Guid
     End Function
 

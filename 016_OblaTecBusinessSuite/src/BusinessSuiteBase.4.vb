@@ -425,7 +425,7 @@ Partial Public Class BusinessSuiteBase
                 End If
                 ' An unsaved browse-type item is saved first so new documents have an owner ID. A
                 ' failed save aborts the new item.
-                If Me.ID = 0 AndAlso Me.BusinessObject.Type = BusinessObjectInfo.ObjectType.Browse Then
+                If Me.ID = 0 AndAlso Me.BusinessObject.Type = BusinessObjectInfo.ObjectType.Databound Then
                     Try
                         Me.Save()
                     Catch ex As BW2DataException

@@ -126,7 +126,7 @@ Partial Public Class BusinessSuiteBase
 
         ' Only data-bound business objects can be saved. Any other type throws instead of
         ' returning False.
-        If Me.BusinessObject.Type = OblaTec.BW2Browser.Infos.BusinessObjectInfo.ObjectType.BusinessObject Then
+        If Me.BusinessObject.Type = OblaTec.BW2Browser.Infos.BusinessObjectInfo.ObjectType.Databound Then
             'Save the current object before adding the document
             If Me.ID = 0 Then
                 Try
@@ -166,7 +166,7 @@ Partial Public Class BusinessSuiteBase
     End Sub
 
     Protected Overrides Sub OnSaveInternal(dbs As OblaTec.BW2Browser.Database.DBScript, propertyResolver As System.Collections.Hashtable)
-        If Me.BusinessObject.IsCustomizable AndAlso Me.BusinessObject.ExportStyle = OblaTec.BW2Browser.Infos.BusinessObjectInfo.ExportDataStyle.Customizing AndAlso Me.BusinessObject.BusinessSolutionGUID <> "bb6a8a90-5d25-401f-98dc-68c6ee5fafa5" Then
+        If Me.BusinessObject.IsCustomizable AndAlso Me.BusinessObject.ExportStyle = OblaTec.BW2Browser.Infos.BusinessObjectInfo.ExportDataStyle.OptionalImport AndAlso Me.BusinessObject.BusinessSolutionGUID <> "bb6a8a90-5d25-401f-98dc-68c6ee5fafa5" Then
             If Not Me.BusinessObject.IsNative AndAlso Not Me.isImport Then    'Do not add customization spec, for example, for terpControlPersistence created in_DeployDocuments from recycling bin
                 ' The override setting record is queued only on the first save, into the same
                 ' DBScript as the item itself.

@@ -284,7 +284,7 @@ WHERE ProjectAccount_Account_ID = {2}))", "--SqlIdPlaceholder--", "--SqlIdPlaceh
                 _autoHideSecondsCount = _autoHideSecondsCount * 1000
             End If
             If Caption = "" Then 'create a generic caption
-                Dim value As String = ContainerFactory.GetItem(Of OblaTec.BW2Browser.IBusinessItemTextService)(Nothing).GetText(ItemID, ItemCacheFormat.WysiwygHtml)
+                Dim value As String = ContainerFactory.GetItem(Of OblaTec.BW2Browser.IBusinessItemTextService)(Nothing).GetText(ItemID, ItemCacheFormat.Long)
                 ' The text may arrive as RTF, and it is reduced to plain text before the HTML
                 ' check.
                 If value IsNot Nothing AndAlso value.StartsWith("{\rtf") Then

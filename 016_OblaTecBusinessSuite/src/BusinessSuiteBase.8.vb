@@ -261,7 +261,7 @@ Partial Public Class BusinessSuiteBase
 	Private Shared Sub AddCreateLinkActions(ByVal SharedActions As OblaTec.BW2Browser.BusinessObjects.SharedActions, ByVal boi As OblaTec.BW2Browser.Infos.BusinessObjectInfo)
 	    ' Link actions are added only for Object-type definitions with exactly one selected,
 	    ' nonzero ID.
-	    If boi.Type <> OblaTec.BW2Browser.Infos.BusinessObjectInfo.ObjectType.Object Then Return
+	    If boi.Type <> OblaTec.BW2Browser.Infos.BusinessObjectInfo.ObjectType.Databound Then Return
 	    If SharedActions.IDs Is Nothing OrElse SharedActions.IDs.Length <> 1 Then Return
 	    If SharedActions.IDs(0) = 0 Then Return
 

@@ -68,8 +68,8 @@ Partial Public Class BusinessSuiteBase
            UpdateUserValidationRulesSQL()
            Menus.Add("DeleteDocument", "DeleteOriginalDocumentWithQuestion", "delete", "")
            Menus.Add("TranslationWizard", "Translations", ".txt", "TranslationWizard")
-           Menus.Add("DocumentViewModeDetails", Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, False, "ViewMode_Details", "table", "ViewMode_Details")
-           Menus.Add("DocumentViewModeThumbnail", Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, False, "ViewMode_Thumbnail", "viewmode", "ViewMode_Thumbnail")
+           Menus.Add("DocumentViewModeDetails", Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, False, "ViewMode_Details", "table", "ViewMode_Details")
+           Menus.Add("DocumentViewModeThumbnail", Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, False, "ViewMode_Thumbnail", "viewmode", "ViewMode_Thumbnail")
 
            ' Add Foreknowledge properties if necessary
            If Properties.Exists("Caption_ID") Then

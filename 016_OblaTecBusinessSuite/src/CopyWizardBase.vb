@@ -262,7 +262,7 @@ Public MustInherit Class CopyWizardBase
           For i As Integer = 0 To counter - 1
             Dim bguid As String = Stream2.ReadString
             boInfo = Portal.ConfigurationInfo.BusinessObjectInfos(bguid)
-            Portal.ImportTable(Stream2, Script, False, boInfo, True, Infos.BusinessObjectInfo.ExportDataStyle.Insert, iti)
+            Portal.ImportTable(Stream2, Script, False, boInfo, True, Infos.BusinessObjectInfo.ExportDataStyle.ImportWithoutOverride, iti)
           Next i
           ' References the import could not resolve yet are resolved after all tables are
           ' imported.

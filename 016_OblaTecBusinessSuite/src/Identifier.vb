@@ -42,7 +42,7 @@ Public Class Identifier
                                            .IconName = "importfolder",
                                        .TitleIconName = "filetransfer",
                                            .IsAllowCancel = True, .IsAskOnCancel = True,
-                                           .KeepOpenOptions = BackgroundProcessKeepOpenOptions.ExpandedAndIcon Or BackgroundProcessKeepOpenOptions.IconOnly},
+                                           .KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompleted Or BackgroundProcessKeepOpenOptions.None},
                                        Sub(backgroundProcess)
 
                                            backgroundProcess.SetStatusInfo(Portal.Cache.GetItemTextMedium(ID))
@@ -96,7 +96,7 @@ Public Class Identifier
                                            .IconName = "importfolder",
                                        .TitleIconName = "filetransfer",
                                            .IsAllowCancel = True, .IsAskOnCancel = True,
-                                           .KeepOpenOptions = BackgroundProcessKeepOpenOptions.ExpandedAndIcon Or BackgroundProcessKeepOpenOptions.IconOnly},
+                                           .KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompleted Or BackgroundProcessKeepOpenOptions.None},
                                        Sub(backgroundProcess)
 
                                            backgroundProcess.SetStatusInfo(Portal.Cache.GetItemTextMedium(ID))

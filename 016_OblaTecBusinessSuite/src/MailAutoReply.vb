@@ -127,7 +127,7 @@ Public NotInheritable Class MailAutoReply
 				actionDbs.AddSelect("MailItem", "SELECT Item_ID FROM tbw2Items WHERE Item_Guid=" & CDBStr(receivedEmailGuid))
 				' The action row is inserted only if an item with the received mail's GUID
 				' exists.
-				actionDbs.AddIf(DBCondition.ExistsResult, "MailItem")
+				actionDbs.AddIf(DBCondition.NonEmpty, "MailItem")
 				actionDbs.AddSQL("INSERT INTO tbw2ItemsActions (" &
 						"ItemAction_Item_ID, " &
 							  "ItemAction_Session_ID, " &

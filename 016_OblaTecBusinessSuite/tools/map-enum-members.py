@@ -4,6 +4,10 @@
 The mapping is the set of tables under "## Enum member names" in ../BUILD-NOTES.md (one table per
 enum: a row lists 016's names and the member they stand for). Run from anywhere; rewrites the
 .vb files of ../src in place and prints how many references it changed per enum.
+
+Without arguments the first-round tables are applied to every `Enum.Name` reference. With
+`--errors BUILDLOG` every table is applied only where the compiler reported "'Name' is not a member
+of 'X.Enum'" (BC30456), so enums whose short names recur elsewhere are left alone.
 """
 import os, re, sys, collections
 
@@ -18,15 +22,17 @@ QUALIFIER = {"ContentType": "PropertyInfo"}
 BARE_OK = {"ContentType": {"ptbusiness"}}
 
 
-def read_tables():
+def read_tables(second_round=True):
     text = open(NOTES, encoding="utf-8").read()
     part = text.split("## Enum member names", 1)[1]
     part = re.split(r"\n## ", part, 1)[0]
+    if not second_round:
+        part = part.split("### Second round", 1)[0]
     tables = collections.defaultdict(dict)
     enum = None
     for line in part.split("\n"):
-        if line.startswith("### "):
-            head = line[4:].split(" (")[0].split(" / ")[0]
+        if line.startswith("### ") or line.startswith("#### "):
+            head = line.lstrip("#").strip().split(" (")[0].split(" / ")[0]
             enum = head.split(".")[-1].strip()
             continue
         m = re.match(r"\|\s*([^|]+?)\s*\|\s*(\w+)\s*\|\s*$", line)
@@ -57,8 +63,37 @@ def next_method_line(lines, i):
     return ""
 
 
-def main():
+def apply_at_errors(log):
     tables = read_tables()
+    sites = collections.defaultdict(set)
+    for l in open(log, encoding="utf-8", errors="replace"):
+        m = re.search(r"016_OblaTecBusinessSuite/src/(\S+?\.vb)\((\d+),\d+\): error BC30456: '\[?(\w+)\]?' is not a member of '([\w.]+)'", l)
+        if m:
+            f, ln, name, typ = m.groups()
+            enum = typ.split(".")[-1]
+            if name.lower() in tables.get(enum, {}):
+                sites[f].add((int(ln), enum, name))
+    counts = collections.Counter()
+    for f, items in sites.items():
+        path = os.path.join(SRC, f)
+        raw = open(path, "rb").read()
+        bom = raw.startswith(b"\xef\xbb\xbf")
+        lines = raw.decode("utf-8-sig").split("\n")
+        for ln, enum, name in items:
+            member = tables[enum][name.lower()]
+            new = re.sub(r"\b" + enum + r"\.\[?" + name + r"\]?(?!\w)", enum + "." + member, lines[ln - 1])
+            if new != lines[ln - 1]:
+                lines[ln - 1] = new
+                counts[enum] += 1
+        open(path, "wb").write((b"\xef\xbb\xbf" if bom else b"") + "\n".join(lines).encode("utf-8"))
+    for e, n in sorted(counts.items()):
+        print(f"{e}: {n}")
+
+
+def main():
+    if len(sys.argv) > 2 and sys.argv[1] == "--errors":
+        return apply_at_errors(sys.argv[2])
+    tables = read_tables(second_round=False)
     pat = re.compile(r"((?:\w+\.)*)\b(" + "|".join(tables) + r")\.(\[?)(\w+)(\]?)(?!\w)")
     counts = collections.Counter()
     for dp, dn, fn in os.walk(SRC):

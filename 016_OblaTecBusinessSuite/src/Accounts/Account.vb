@@ -249,7 +249,7 @@ Namespace Accounts
 				Dim adressdata As New AddressData(data, UniqueId)
 				' The request is added to the save's DBScript, so it is written together with the
 				' account.
-				geocodingService.EnqueueGeocodingRequest(dbs, adressdata, GeocodingServicePriority.AddressChanged)
+				geocodingService.EnqueueGeocodingRequest(dbs, adressdata, GeocodingServicePriority.Default)
 			End If
 
 			' Coordinates the user typed in drop any pending geocoding request for this account.
@@ -494,7 +494,7 @@ Namespace Accounts
 					data.City = customers.GetValueAsString(row, "Account_City")
 					data.CountryName = bo.Portal.Cache.GetItemTextMedium(customers.GetValueAsInt64(row, "Account_Country_Dimension_ID"))
 					Dim addressdata As New AddressData(data, customerUid)
-					geocodingService.EnqueueGeocodingRequest(dbs, addressdata, GeocodingServicePriority.Normal)
+					geocodingService.EnqueueGeocodingRequest(dbs, addressdata, GeocodingServicePriority.Default)
 
 				Next
 

@@ -32,7 +32,7 @@ Namespace Accounts
                                 .Title = "Accounts",
                                 .IsAutoDispose = True,
                                 .IsAllowCancel = False,
-                                .KeepOpenOptions = BW2Browser.BackgroundProcessKeepOpenOptions.KeepOpenOnErrorsFatalsOrCancel
+                                .KeepOpenOptions = BW2Browser.BackgroundProcessKeepOpenOptions.KeepOpenAfterCancel
                                 },
                             Sub(backgroundProcess, interactive)
                                 Dim newCustomerIds As New List(Of Long)

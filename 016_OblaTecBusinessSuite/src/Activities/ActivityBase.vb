@@ -124,7 +124,7 @@ Public Class ActivityBase
             DeleteInfo.AdditionalDBScript.AddSelect("HCE",
                 "SELECT Activity_Item_ID FROM terpActivities WHERE Activity_ID=" & ItemID &
                 " AND Activity_ProjectAccount_ID IS NOT NULL")
-            DeleteInfo.AdditionalDBScript.AddIf(BW2Global.DBCondition.ISTRUE, "HCE")
+            DeleteInfo.AdditionalDBScript.AddIf(BW2Global.DBCondition.NonEmpty, "HCE")
             BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript,
                 BW2Global.ServerEventEnum.UpdateEvent, "[{ResultSet.HCE.Activity_Item_ID}]")
             DeleteInfo.AdditionalDBScript.AddEndIf()

@@ -1969,7 +1969,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             Then _
                 Exit Sub
         Try
-            Dim salutation As String = GetLetterSalutation(Not IsActivityFromTeamEmailAddress(), SalutationType.HTML, 0L)
+            Dim salutation As String = GetLetterSalutation(Not IsActivityFromTeamEmailAddress(), SalutationType.Email, 0L)
             If String.IsNullOrEmpty(salutation) _
                 Then _
                     Exit Sub
@@ -2174,7 +2174,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
 
                 Dim placeHolderText = Constants.Activities.Registry.SalutationPlaceholder.Value
                 If Not String.IsNullOrEmpty(placeHolderText) Then
-                    Dim salutation As String = GetLetterSalutation(True, SalutationType.HTML, 0L)
+                    Dim salutation As String = GetLetterSalutation(True, SalutationType.Email, 0L)
                     remarks = FormattedTextConverter.MergeHtmlContentAfterText(
                         New String() {remarks, html}, New String() {salutation, placeHolderText}, mergeOptions, Nothing)
                 Else

@@ -250,7 +250,7 @@ Namespace Activities
 					"WHERE ActivityTemplate_ID=" & ItemID &
 					" AND (ActivityTemplate_EmbeddedPictures_Document_ID IS NOT NULL AND ActivityTemplate_EmbeddedPictures_Document_ID <> 0)")
 
-					DeleteInfo.BeforeDeleteDBScript.AddIf(OblaTec.BW2Global.DBCondition.ResultSetNotEmpty, "InlinePics_" & idString)
+					DeleteInfo.BeforeDeleteDBScript.AddIf(OblaTec.BW2Global.DBCondition.NonEmpty, "InlinePics_" & idString)
 					DeleteInfo.BeforeDeleteDBScript.AddDeleteItemsUnchecked("SELECT [{ResultSet.InlinePics_" & idString & ".ActivityTemplate_EmbeddedPictures_Document_ID}]", inlineFunctionPictureTypeId)
 
 					DeleteInfo.BeforeDeleteDBScript.AddEndIf()

@@ -956,7 +956,7 @@ Namespace Activities
 
         Private Sub ReplaceSalutation(ByVal ID As Long)
             Try
-                Dim salutation As String = GetLetterSalutation(True, Nortavex.Business.Common.SalutationType.Salutation)
+                Dim salutation As String = GetLetterSalutation(True, Nortavex.Business.Common.SalutationType.Letter)
                 ' An empty salutation leaves the text untouched, so the mark stays in place for a
                 ' later link change.
                 If String.IsNullOrEmpty(salutation) Then Exit Sub

@@ -26,7 +26,7 @@ Public Class TapiSettingsExtender
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
         Dim prop As BusinessProperty = MyItem.Properties.Add("Computer_TelephoneAddresses", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
-        prop.Value = Portal.User.GetPlattformSetting("Computer_TelephoneAddresses", Infos.User.PlattformSettingLevel.UserSite)
+        prop.Value = Portal.User.GetPlattformSetting("Computer_TelephoneAddresses", Infos.User.PlattformSettingLevel.PortalComputer)
         Dim theHandler As TelephoneHandler = TryCast(Application.TelephoneHandler, TelephoneHandler)
         If theHandler IsNot Nothing Then
             ' The drop-down offers only the voice-capable line names. Without a TelephoneHandler
@@ -90,7 +90,7 @@ Public Class TapiSettingsExtender
     Private Sub OnBeforeSaveSettings()
         ' Appending "" turns a Nothing value into an empty string, so a cleared selection is saved
         ' as empty text.
-        portal.User.SetPlattformSetting("Computer_TelephoneAddresses", Infos.User.PlattformSettingLevel.UserSite, CStr(MyItem.Properties.Item("Computer_TelephoneAddresses").Value) & "")
+        portal.User.SetPlattformSetting("Computer_TelephoneAddresses", Infos.User.PlattformSettingLevel.PortalComputer, CStr(MyItem.Properties.Item("Computer_TelephoneAddresses").Value) & "")
     End Sub
 
 End Class

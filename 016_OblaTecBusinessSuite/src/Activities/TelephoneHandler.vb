@@ -113,7 +113,7 @@ Namespace Activities
             End If
             ts.Verbose0(String.Format("Found {0} TAPI lines", myTAPI.Lines.Count()))
 
-            Dim preferredAddress As String = m_App.Portal.User.GetPlattformSetting("Computer_TelephoneAddresses", Infos.User.PlattformSettingLevel.UserSite)
+            Dim preferredAddress As String = m_App.Portal.User.GetPlattformSetting("Computer_TelephoneAddresses", Infos.User.PlattformSettingLevel.PortalComputer)
             ' Without a saved address no line is opened, and Register logs the line as missing.
             If String.IsNullOrEmpty(preferredAddress) Then
                 ts.Information0("No telephone address is registered in user settings")
@@ -316,7 +316,7 @@ Namespace Activities
                 ' CallOrigin is a flag set, so the internal bit is tested. Internal calls notify
                 ' only when ReceiveInternalPhoneCalls is on.
                 If (e.Call.CallOrigin And CallOrigins.Internal) = 0 OrElse Nortavex.Business.Constants.Activities.Registry.ReceiveInternalPhoneCalls.Value Then
-                    callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Ringing, e.Call.Id, e.Call.CallerId, e.Call.CalledId))
+                    callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Received, e.Call.Id, e.Call.CallerId, e.Call.CalledId))
                     m_App.Invoke(Sub() CallNotificationHandler(e.Call), Nothing)
                 End If
             End If
@@ -330,7 +330,7 @@ Namespace Activities
                                  ' Caller info is left Nothing here; the match relies on the call
                                  ' Id alone.
                                  alert.Close(New PopupNotificationData(e.Call, Nothing))
-                                 callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Answered, e.Call.Id, e.Call.CallerId, e.Call.CalledId))
+                                 callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Taken, e.Call.Id, e.Call.CallerId, e.Call.CalledId))
                              End Sub, Nothing)
             ElseIf e.CallState = CallState.Disconnected Then
                 m_App.Invoke(Sub()
@@ -339,7 +339,7 @@ Namespace Activities
                                  ' popup.
                                  Dim aNotif As PopupNotificationData = TryCast(alert.Close(New PopupNotificationData(e.Call, Nothing)), PopupNotificationData)
                                  If aNotif IsNot Nothing Then
-                                     callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Hangup, aNotif.IncomingCall.Id, aNotif.IncomingCall.CallerId, aNotif.IncomingCall.CalledId))
+                                     callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Disconnected, aNotif.IncomingCall.Id, aNotif.IncomingCall.CallerId, aNotif.IncomingCall.CalledId))
                                  End If
                              End Sub, Nothing)
             End If
@@ -440,7 +440,7 @@ Namespace Activities
             Try
                 Dim notif As PopupNotificationData = CType(notificationData, PopupNotificationData)
                 Dim call_ As TapiCall = notif.IncomingCall
-                callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Answered, call_.Id, notif.callingNumber, notif.calledNumber))
+                callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Taken, call_.Id, notif.callingNumber, notif.calledNumber))
                 Dim incCall = CreatePhoneCallObject(notif)
                 Dim myCallHandler = New TapiPhoneHandler(call_)
                 CType(incCall, ITelephoneHandlerConsumer).AssignCallHandler(myCallHandler)
@@ -476,7 +476,7 @@ Namespace Activities
         ''' </summary>
         Private Sub TimeOutExpired(ByVal notificationData As Object)
             Dim notif As PopupNotificationData = CType(notificationData, PopupNotificationData)
-            callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Timeout, notif.IncomingCall.Id, notif.IncomingCall.CallerId, notif.IncomingCall.CalledId))
+            callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Missed, notif.IncomingCall.Id, notif.IncomingCall.CallerId, notif.IncomingCall.CalledId))
             notif.IncomingCall.Dispose()
         End Sub
 

@@ -151,7 +151,7 @@ Namespace Administration
                     FillConnectorConfigFromRuntimeProperties()
                     ' A version 4 configuration is upgraded to H005 on every save that reaches
                     ' this point.
-                    If connectorConfiguration.EbicsVersion = PrimeEbicsVersion.Version_4 Then
+                    If connectorConfiguration.EbicsVersion = PrimeEbicsVersion.H004 Then
                         connectorConfiguration.UpdateToH005(IO.Path.Combine(BW2Browser.Portal.TempPath, "Ebics"))
                     End If
 

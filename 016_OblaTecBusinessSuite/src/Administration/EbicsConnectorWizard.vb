@@ -175,13 +175,13 @@ Public Class EbicsConnectorWizard
         paramObj = EbicsBtfParametersHelper.GetBtfParameterRuntimeFields(Me, "Runtime_OrderTypeMapping_Pain001_")
         ' An empty ServiceName means this type is not mapped and is left out.
         If Not String.IsNullOrEmpty(paramObj.ServiceName) Then
-            orderTypesMap.Add(EbicsOrderType.Pain001CustomerCreditTransfer, paramObj)
+            orderTypesMap.Add(EbicsOrderType.pain001, paramObj)
         End If
         ' -- Order Status Types
         Dim orderStatusTypesMap As Dictionary(Of EbicsOrderStatusType, EbicsBtfParameter) = New Dictionary(Of EbicsOrderStatusType, EbicsBtfParameter)
         paramObj = EbicsBtfParametersHelper.GetBtfParameterRuntimeFields(Me, "Runtime_OrderStatusTypeMapping_Pain002_")
         If Not String.IsNullOrEmpty(paramObj.ServiceName) Then
-            orderStatusTypesMap.Add(EbicsOrderStatusType.Pain002CustomerPaymentStatusReport, paramObj)
+            orderStatusTypesMap.Add(EbicsOrderStatusType.pain002, paramObj)
         End If
         ' -- Account Statement Types
         Dim acctStmntEbicsTypesToSync As List(Of Byte) = New List(Of Byte)
@@ -190,13 +190,13 @@ Public Class EbicsConnectorWizard
         Dim acctStmntTypesMap As Dictionary(Of EbicsAccountStatementType, EbicsBtfParameter) = New Dictionary(Of EbicsAccountStatementType, EbicsBtfParameter)
         paramObj = EbicsBtfParametersHelper.GetBtfParameterRuntimeFields(Me, "Runtime_AccountStatementTypeMapping_Camt053_")
         If Not String.IsNullOrEmpty(paramObj.ServiceName) Then
-            acctStmntTypesMap.Add(EbicsAccountStatementType.Camt053BankToCustomerStatement, paramObj)
-            acctStmntEbicsTypesToSync.Add(EbicsAccountStatementType.Camt053BankToCustomerStatement)
+            acctStmntTypesMap.Add(EbicsAccountStatementType.camt053, paramObj)
+            acctStmntEbicsTypesToSync.Add(EbicsAccountStatementType.camt053)
         End If
         paramObj = EbicsBtfParametersHelper.GetBtfParameterRuntimeFields(Me, "Runtime_AccountStatementTypeMapping_Camt054_")
         If Not String.IsNullOrEmpty(paramObj.ServiceName) Then
-            acctStmntTypesMap.Add(EbicsAccountStatementType.Camt054BankToCustomerDebitCreditNotification, paramObj)
-            acctStmntEbicsTypesToSync.Add(EbicsAccountStatementType.Camt054BankToCustomerDebitCreditNotification)
+            acctStmntTypesMap.Add(EbicsAccountStatementType.camt054, paramObj)
+            acctStmntEbicsTypesToSync.Add(EbicsAccountStatementType.camt054)
         End If
 
         creatorParams.OrderTypeMappings = orderTypesMap

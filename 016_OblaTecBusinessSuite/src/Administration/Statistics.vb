@@ -49,7 +49,7 @@ Namespace Administration
 
       Dim s As Serie = sc.CreateSeries(
         "User Sessions",
-        ChartType.PlotLine,
+        ChartType.Line,
         "")
       Dim sSQL As String
 
@@ -65,7 +65,7 @@ Namespace Administration
       s.SQLSelect = sSQL
       s.ColorPallette = Colors.Type.FullSpectrumBright
       ' The day is labelled as day.month and sorted ascending by the real date value.
-      s.AddColumnCategoryAxis("Date", "Date", "", "", "dd.MM", SortType.Ascending)
+      s.AddColumnCategoryAxis("Date", "Date", "", "", "dd.MM", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
       End If
     End Sub
@@ -97,10 +97,10 @@ Namespace Administration
 
       s.SQLSelect = sSQL
       s.ColorPallette = Colors.Type.FullSpectrumBright
-      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Ascending)
+      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Acsending)
       ' The value axis splits the data into one area per caption, so sent and received show as
       ' separate series.
-      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Ascending)
+      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
       End If
     End Sub
@@ -132,8 +132,8 @@ Namespace Administration
       sSQL = sSQL & " CASE WHEN Serverstatistic_Countertype = 4 THEN " & CDBStr(SessionType) & " ELSE " & CDBStr(RequestType) & " END  "
       s.SQLSelect = sSQL
       s.ColorPallette = Colors.Type.FullSpectrumBright
-      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Ascending)
-      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Ascending)
+      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Acsending)
+      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
       End If
     End Sub
@@ -160,8 +160,8 @@ Namespace Administration
       sSQL = sSQL & " CASE WHEN Serverstatistic_Countertype = 4 THEN " & CDBStr(SessionType) & " ELSE " & CDBStr(RequestType) & " END  "
       s.SQLSelect = sSQL
       s.ColorPallette = Colors.Type.FullSpectrumBright
-      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Ascending)
-      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Ascending)
+      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Acsending)
+      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
       End If
     End Sub

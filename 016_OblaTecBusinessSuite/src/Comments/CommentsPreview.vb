@@ -29,7 +29,7 @@ Public Class CommentsPreview
                     Me.Host.CurrentCaption = Me.Parent.Host.CurrentCaption
                 Else
                     If Me.Parent.ID Then
-                        Me.Host.CurrentCaption = Me.Portal.BusinessItemTextService.GetText(Me.Parent.ID, BW2Browser.ItemCacheFormat.MediumText)
+                        Me.Host.CurrentCaption = Me.Portal.BusinessItemTextService.GetText(Me.Parent.ID, BW2Browser.ItemCacheFormat.Medium)
                     End If
                 End If
             End If

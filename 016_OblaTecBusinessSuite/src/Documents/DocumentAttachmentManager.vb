@@ -205,7 +205,7 @@ Namespace Documents
                 ' queued into the same script.
                 Dim sel As String = Guid.NewGuid.ToString
                 dbs.AddSelect("Attachments_" & sel, "SELECT Document_ID, Document_BOID FROM terpDocuments, terpDocumentsLinks WHERE DocumentLink_Document_ID=Document_ID AND DocumentLink_Item_ID IN (" & SelectItemIDSubQuery & ") AND Document_IsAttachment = 1")
-                dbs.AddIf(DBCondition.True, "Attachments_" & sel)
+                dbs.AddIf(DBCondition.NonEmpty, "Attachments_" & sel)
                 ' Web access entries are queued before the documents they point to. Only documents
                 ' with Document_IsAttachment = 1 are deleted; other linked documents only lose
                 ' their link rows.
@@ -215,14 +215,14 @@ Namespace Documents
                 ' The link object IDs are looked up by GUID every time the script is built.
                 Dim AttachmentLinkID As Long = Portal.GetItemIDbyGUID("53bf03eb-dd5b-4550-8297-8f9531c3a280")
                 dbs.AddSelect("DocumentAttachmentLinks_" & sel, "SELECT DocumentLink_ID, DocumentLink_BOID FROM terpDocumentsLinks WHERE DocumentLink_BOID = " & AttachmentLinkID & " AND DocumentLink_Item_ID IN (" & SelectItemIDSubQuery & ")")
-                dbs.AddIf(DBCondition.True, "DocumentAttachmentLinks_" & sel)
+                dbs.AddIf(DBCondition.NonEmpty, "DocumentAttachmentLinks_" & sel)
                 dbs.AddDeleteItemsUnchecked("SELECT DocumentLink_ID FROM terpDocumentsLinks WHERE DocumentLink_ID IN ([{ForEach.ResultSet.DocumentAttachmentLinks_" & sel & ".DocumentLink_ID}])", AttachmentLinkID)
                 dbs.AddEndIf()
 
                 ' Delete related document to item links
                 Dim DocumentRelationLinkID As Long = Portal.GetItemIDbyGUID("f5ce0de0-7980-4e72-9316-c838aae2f5a0")
                 dbs.AddSelect("DocumentRelationLinks_" & sel, "SELECT DocumentLink_ID, DocumentLink_BOID FROM terpDocumentsLinks WHERE DocumentLink_BOID = " & DocumentRelationLinkID & " AND DocumentLink_Item_ID IN (" & SelectItemIDSubQuery & ")")
-                dbs.AddIf(DBCondition.True, "DocumentRelationLinks_" & sel)
+                dbs.AddIf(DBCondition.NonEmpty, "DocumentRelationLinks_" & sel)
                 dbs.AddDeleteItemsUnchecked("SELECT DocumentLink_ID FROM terpDocumentsLinks WHERE DocumentLink_ID IN ([{ForEach.ResultSet.DocumentRelationLinks_" & sel & ".DocumentLink_ID}])", DocumentRelationLinkID)
                 dbs.AddEndIf()
             End If

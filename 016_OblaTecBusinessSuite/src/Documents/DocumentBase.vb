@@ -529,7 +529,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub CopyDocument()
-		WriteDocumentProtocol(DocumentActionType.Duplicate)
+		WriteDocumentProtocol(DocumentActionType.Copy)
 		Dim docItemId = documentService.Value.CopyDocument(Me)
 		Me.OpenItem(docItemId.Guid, BusinessItem.OpenStyle.Normal).Show()
 	End Sub
@@ -551,7 +551,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				dbs.AddCommitAllTransactionsOnExecute()
 				For Each documentId In aci.RelatedItemIDRange
 					Using doc As FileDocument = CType(OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(documentId, BusinessItem.OpenStyle.Normal, Nothing), FileDocument)
-						Dim protocolitem = New DocumentProtocol With {.DocumentId = doc.ID, .DocumentActionType = DocumentActionType.SendToEmail, .UserId = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, .IsAccountingSourceDocument = doc.IsAccountingSourceDocument, .IsAttachment = doc.IsAttachment}
+						Dim protocolitem = New DocumentProtocol With {.DocumentId = doc.ID, .DocumentActionType = DocumentActionType.SendByEmail, .UserId = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, .IsAccountingSourceDocument = doc.IsAccountingSourceDocument, .IsAttachment = doc.IsAttachment}
 						' The protocol entry is not written through dbs.
 						protocolLogService.SaveLog(protocolitem)
 						Dim filePathCopy As String = doc.GetFileCopy()
@@ -586,7 +586,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Try
 			' Images are fitted into 150x100 in their own format. A resize failure is logged and
 			' leaves the old thumbnail in place.
-			Dim imageData = Nortavex.ContainerFactory.GetItem(Of IPictureResizingService)(Nothing).Resize(b, 150, 100, PictureResizingMode.Fit, ImageFormatMode.LeaveTypeEqual)
+			Dim imageData = Nortavex.ContainerFactory.GetItem(Of IPictureResizingService)(Nothing).Resize(b, 150, 100, PictureResizingMode.ResizeToTarget, ImageFormatMode.KeepOriginalImageFormat)
 
 			If (Not imageData Is Nothing) Then
 				Properties("Document_ThumbnailData").Value = imageData
@@ -1046,7 +1046,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	Public Shared Sub OnDeleteItem(ItemID As Long, BOI As OblaTec.BW2Browser.Infos.BusinessObjectInfo, DeleteInfo As OblaTec.BW2Browser.DeleteInfo)
 		DeleteInfo.AdditionalDBScript.AddSelect("HCE", "SELECT Document_Item_ID FROM terpDocuments WHERE Document_ID=" & ItemID & " AND Document_ProjectAccount_ID IS NOT NULL")
-		DeleteInfo.AdditionalDBScript.AddIf(DBCondition.XIsTrue, "HCE")
+		DeleteInfo.AdditionalDBScript.AddIf(DBCondition.NonEmpty, "HCE")
 
 		BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.DeleteEvent, "[{ResultSet.HCE.Document_Item_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
 		DeleteInfo.AdditionalDBScript.AddEndIf()
@@ -1561,7 +1561,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Sub
 
 	Public Overridable Sub OpenDocument(filename As String, Optional verb As String = "open")
-		If verb = "open" Then WriteDocumentProtocol(DocumentActionType.Open)
+		If verb = "open" Then WriteDocumentProtocol(DocumentActionType.Read)
 		Dim fileInfo As FileInfo = New FileInfo(filename)
 		' A serial letter whose docinfo file exists next to the document is opened through Word
 		' automation instead of the shell.
@@ -2634,14 +2634,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 					If String.Compare(fi.Extension, ".dot", True) <> 0 Then
 						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(BItem.Portal, FileCopyPath)
 					Else
-						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 
 				Else
 					If String.Compare(fi.Extension, ".dot", True) <> 0 Then
 						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FileCopyPath)
 					Else
-						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 				End If
 				If (ProgressBItem IsNot Nothing AndAlso ProgressBItem.ProgressBarVisible) Then
@@ -2694,14 +2694,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 					If String.Compare(fi.Extension, ".xlt", True) <> 0 Then
 						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Workbook(BItem.Portal, FileCopyPath)
 					Else
-						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Workbook(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Workbook(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 
 				Else
 					If String.Compare(fi.Extension, ".xlt", True) <> 0 Then
 						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Application).AddBook(FileCopyPath)
 					Else
-						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Application).AddBook(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Application).AddBook(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 				End If
 				If (ProgressBItem IsNot Nothing AndAlso ProgressBItem.ProgressBarVisible) Then
@@ -2798,9 +2798,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				ProgressBItem.ProgressBarPercent = 30
 			End If
 			If (Application Is Nothing) Then
-				wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(Me.Portal, FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+				wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(Me.Portal, FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 			Else
-				wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+				wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 			End If
 
 			If (ProgressBItem IsNot Nothing AndAlso ProgressBItem.ProgressBarVisible) Then
@@ -2816,7 +2816,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				wd.Close(True)
 				wd = Nothing
 			ElseIf String.Equals(Verb, "print", StringComparison.InvariantCultureIgnoreCase) Then
-				wd.Print(OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document.PrintRange.AllDocument, "", "", "")
+				wd.Print(OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document.PrintRange.Document, "", "", "")
 				wd.Close(False)
 				wd = Nothing
 			Else

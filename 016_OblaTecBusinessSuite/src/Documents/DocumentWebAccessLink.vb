@@ -175,7 +175,7 @@ Namespace Documents
             Dim salutationMergeOptions As Nortavex.Controls.FormattedTextConverter.MergeOptions = FormattedTextConverter.MergeOptions.ReplaceWhitespace
             Dim salutationPlaceholder As String = Nortavex.Business.Constants.Activities.Registry.SalutationPlaceholder.Value
             If Not String.IsNullOrEmpty(salutationPlaceholder) Then
-                Dim salutation As String = email.GetLetterSalutation(True, SalutationType.Neutral, 0)
+                Dim salutation As String = email.GetLetterSalutation(True, SalutationType.Email, 0)
                 remarks = FormattedTextConverter.MergeHtmlContentAfterText({remarks, urlForContent}, {salutation, salutationPlaceholder}, salutationMergeOptions, Nothing)
                 ' The placeholder is replaced only if a salutation was produced.
                 If Not String.IsNullOrEmpty(salutation) Then

@@ -60,7 +60,7 @@ Namespace Documents
 			End If
 			' A declined confirmation leaves no protocol entry and no change.
 			If Not DocumentWebActiveConfirmation.GetDocumentConfirmation(ID, Me) Then Return
-			WriteDocumentProtocol(DocumentActionType.MarkAsWebActive)
+			WriteDocumentProtocol(DocumentActionType.ReleaseForWebUser)
 			Properties("Document_Web_Active").Value = True
 		End Sub
 
@@ -68,7 +68,7 @@ Namespace Documents
 		Public Sub MarkAsWebInactive()
 			' Unlike MarkAsWebActive there are no checks, so a protocol entry is written even when
 			' the document is already inactive.
-			WriteDocumentProtocol(DocumentActionType.MarkAsWebInActive)
+			WriteDocumentProtocol(DocumentActionType.RevokeForWebUser)
 			Properties("Document_Web_Active").Value = False
 		End Sub
 
@@ -153,7 +153,7 @@ Namespace Documents
 			End Try
 			' The protocol entry is written before the dialog, so it is recorded even when the
 			' user cancels.
-			WriteDocumentProtocol(DocumentActionType.ReplaceDocumentFromFileSystem)
+			WriteDocumentProtocol(DocumentActionType.Replace)
 			Dim openFileDialog As New OpenFileDialog()
 			openFileDialog.Title = GetCaptionByKey("BrowseFor") & " " & Portal.ConfigurationInfo.BusinessObjectInfos("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8").CurrentCaption
 			openFileDialog.DereferenceLinks = True
@@ -323,7 +323,7 @@ Namespace Documents
 
 				Throw New InvalidOperationException("Export of MS Office documents in pdf format is supported on the client only")
 			End If
-			WriteDocumentProtocol(DocumentActionType.SendAsFlattenedPdf)
+			WriteDocumentProtocol(DocumentActionType.SendAsPDF)
 			Dim Email As BusinessItem = Nothing
 			Dim tmpPdfFileFullName As String = Nothing
 			Dim docFileFullName As String = Nothing
@@ -346,7 +346,7 @@ Namespace Documents
 						If Excel.Application.ExcelInstalled Then
 							Dim workbook As Excel.Workbook = Nothing
 							Try
-								workbook = New Excel.Workbook(Portal, docFileFullName, AccessMethod.SharedRead)
+								workbook = New Excel.Workbook(Portal, docFileFullName, AccessMethod.Open)
 								Application.StatusProgressPercent = 50
 								workbook.InnerWorkbook.ExportAsFixedFormat(Type:=0, FileName:=tmpPdfFileFullName, OpenAfterPublish:=False)
 								Application.StatusProgressPercent = 80
@@ -366,7 +366,7 @@ Namespace Documents
 						If Word.Application.WordInstalled Then
 							Dim document As Tools.OfficeIntegration.Word.Document = Nothing
 							Try
-								document = New Tools.OfficeIntegration.Word.Document(Portal, docFileFullName, AccessMethod.SharedRead)
+								document = New Tools.OfficeIntegration.Word.Document(Portal, docFileFullName, AccessMethod.Open)
 								Application.StatusProgressPercent = 50
 								If IsSerialLetter() Then serialLetterDocumentService.Value.LinkDocumentInfos(document, docFileFullName)
 								document.InnerDocument.ExportAsFixedFormat(ExportFormat:=17, OutputFileName:=tmpPdfFileFullName, OpenAfterExport:=False)
@@ -457,12 +457,12 @@ Namespace Documents
 				Try
 					Application.Hourglass()
 					Application.StatusProgressVisible = True
-					document = New Tools.OfficeIntegration.Word.Document(Portal, documentPath, AccessMethod.SharedRead)
+					document = New Tools.OfficeIntegration.Word.Document(Portal, documentPath, AccessMethod.Open)
 					Application.StatusProgressPercent = 50
 					serialLetterDocumentService.Value.LinkDocumentInfos(document, documentPath)
 					Application.StatusProgressPercent = 80
 					serialLetterDocumentService.Value.UnlinkDocumentInfos(document)
-					document.SaveAs(fileName, Tools.OfficeIntegration.Word.Document.SaveFormat.Docx)
+					document.SaveAs(fileName, Tools.OfficeIntegration.Word.Document.SaveFormat.Document)
 					Application.StatusProgressPercent = 100
 					Return fileName
 				Finally

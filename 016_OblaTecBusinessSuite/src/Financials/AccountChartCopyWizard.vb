@@ -312,7 +312,7 @@ Namespace Financials
                 For ix As Integer = 0 To Count - 1
                     Dim tname As String = r.ReadString()
                     Dim tinfo As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(tname)
-                    Portal.ImportTable(r, s, False, tinfo, True, BusinessObjectInfo.ExportDataStyle.ByValue, tti)
+                    Portal.ImportTable(r, s, False, tinfo, True, BusinessObjectInfo.ExportDataStyle.Synchronize, tti)
                 Next
                 ' Runs after every section is imported and before Execute.
                 Dim al As ArrayList = s.Item("ImportResolveLater")

@@ -58,7 +58,7 @@ Namespace Financials
             If Not OblaTec.BusinessSuite.Financials.Documents.OpeningDocument.IsBookingPeriodOpen(clearingDate, companyId, companySiteId) Then
                 Throw New BW2CancelledException("OutOfBookingPeriod", Nothing)
             End If
-            If Not ContainerFactory.GetItem(Of IPostingPeriodPermissionService)(Nothing).HasPermission(PostingPeriodPermissions.Clearing, clearingDate, companyId, companySiteId) Then
+            If Not ContainerFactory.GetItem(Of IPostingPeriodPermissionService)(Nothing).HasPermission(PostingPeriodPermissions.GeneralLedger, clearingDate, companyId, companySiteId) Then
                 Throw New BW2CancelledException("NoBookingCauseOfLimitation", Nothing)
             End If
             ' A lock from any session counts, including the current user's. Only the user holding

@@ -64,7 +64,7 @@ Public Class Transfer
                 Dim SelectedCompanyIDs = DirectCast(Host.Control("TGCompanies"), BW2Browser.Controls.TreeGrid).GetSelectedIDs()
                 ' Permission is checked per selected company over the whole From–UpTo range. The
                 ' transfer runs only if every company passes.
-                Dim hasPermissions = SelectedCompanyIDs.All(Function(x) Nortavex.ContainerFactory.GetItem(Of Nortavex.Business.Finance.PostingPeriod.IPostingPeriodPermissionService)().HasPermission(Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.TransferDocuments, Properties("Runtime_FromDate").ValueAsDateTime, Properties("Runtime_UpToDate").ValueAsDateTime, x, 0))
+                Dim hasPermissions = SelectedCompanyIDs.All(Function(x) Nortavex.ContainerFactory.GetItem(Of Nortavex.Business.Finance.PostingPeriod.IPostingPeriodPermissionService)().HasPermission(Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.GeneralLedger, Properties("Runtime_FromDate").ValueAsDateTime, Properties("Runtime_UpToDate").ValueAsDateTime, x, 0))
                 If hasPermissions Then
                     ' The form is hidden during the prompt and the transfer. The Finally closes it
                     ' in every outcome, including no documents, a "No" answer or an exception.
@@ -158,7 +158,7 @@ Public Class Transfer
         bgSettings.Title = GetCaptionByKey("FinancialTransferDocument")
         bgSettings.IsAllowCancel = True
         bgSettings.IsAskOnCancel = True
-        bgSettings.KeepOpenOptions = BW2Browser.BackgroundProcessKeepOpenOptions.KeepOpenOnWarnings Or BW2Browser.BackgroundProcessKeepOpenOptions.KeepOpenOnErrors
+        bgSettings.KeepOpenOptions = BW2Browser.BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed Or BW2Browser.BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed
 
         Me.ExecuteAsBackgroundProcess(bgSettings, Sub(backgroundProcess As BW2Browser.IBackgroundProcess)
                                                       ' The maximum is the combined count from above, so

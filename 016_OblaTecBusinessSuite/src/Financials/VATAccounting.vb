@@ -165,7 +165,7 @@ Namespace Financials
 									   {
 										   .Title = GetCaptionByKey("VATAccountingProcess"),
 										   .IsAllowCancel = False,
-										   .KeepOpenOptions = BackgroundProcessKeepOpenOptions.AlwaysAndErrors
+										   .KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompleted
 									   },
 									   Sub(backgroundProcess)
 

@@ -112,21 +112,21 @@ Namespace JobEngine
             ' db 10000, documents 3000, activities 4000, index 500 gives other 2500.
             Dim dbOtherSizeKB As Double = dbSizeKb - totalDocumentSize - totalActivitiesSize - fullTextIndexSizeKB
 
-            UpdateItemDbInfo(dbs, dbSizeKb, UserDBQuotaTypes.SpaceUsedSummary)
+            UpdateItemDbInfo(dbs, dbSizeKb, UserDBQuotaTypes.Total)
             UpdateItemDbInfo(dbs, totalActivitiesSize, UserDBQuotaTypes.Activities)
             UpdateItemDbInfo(dbs, totalDocumentSize, UserDBQuotaTypes.Documents)
 
-            UpdateItemDbInfo(dbs, CDbl(totalUsage.DocumentSizeKb), UserDBQuotaTypes.DocumentFiles)
-            UpdateItemDbInfo(dbs, CDbl(totalUsage.AttachmentSizeKb), UserDBQuotaTypes.DocumentAttachments)
+            UpdateItemDbInfo(dbs, CDbl(totalUsage.DocumentSizeKb), UserDBQuotaTypes.Documents)
+            UpdateItemDbInfo(dbs, CDbl(totalUsage.AttachmentSizeKb), UserDBQuotaTypes.Attachments)
             ' Email attachments are a subset of activity attachments, so they are subtracted. For
             ' example, 900 - 600 leaves 300 KB for other activities. The same applies to the
             ' activity size below.
-            UpdateItemDbInfo(dbs, CDbl(totalUsage.ActivityAttachmentSizeKb - totalUsage.EmailAttachmentSizeKb), UserDBQuotaTypes.ActivitiesAttachments)
+            UpdateItemDbInfo(dbs, CDbl(totalUsage.ActivityAttachmentSizeKb - totalUsage.EmailAttachmentSizeKb), UserDBQuotaTypes.ActivityAttachments)
             UpdateItemDbInfo(dbs, CDbl(totalUsage.EmailAttachmentSizeKb), UserDBQuotaTypes.EmailAttachments)
-            UpdateItemDbInfo(dbs, CDbl(totalUsage.ActivitiesSizeKb - totalUsage.EmailSizeKb), UserDBQuotaTypes.ActivitiesSize)
-            UpdateItemDbInfo(dbs, CDbl(totalUsage.EmailSizeKb), UserDBQuotaTypes.EmailSize)
-            UpdateItemDbInfo(dbs, fullTextIndexSizeKB, UserDBQuotaTypes.IndexSize)
-            UpdateItemDbInfo(dbs, dbOtherSizeKB, UserDBQuotaTypes.OtherSize)
+            UpdateItemDbInfo(dbs, CDbl(totalUsage.ActivitiesSizeKb - totalUsage.EmailSizeKb), UserDBQuotaTypes.Activities)
+            UpdateItemDbInfo(dbs, CDbl(totalUsage.EmailSizeKb), UserDBQuotaTypes.Emails)
+            UpdateItemDbInfo(dbs, fullTextIndexSizeKB, UserDBQuotaTypes.FTIndex)
+            UpdateItemDbInfo(dbs, dbOtherSizeKB, UserDBQuotaTypes.Misc)
         End Sub
 
         ''' <summary>
@@ -188,19 +188,19 @@ Namespace JobEngine
                 '' persId = 0 for the items not assigned to users (for example email drafts).
                 If persId <> 0 Then
                     UpdateItemDbInfo(dbs, CDbl(usage.ActivitiesSizeKb + usage.ActivityAttachmentSizeKb), UserDBQuotaTypes.Activities, persId)
-                    UpdateItemDbInfo(dbs, CDbl(usage.EmailSizeKb), UserDBQuotaTypes.EmailSize, persId)
+                    UpdateItemDbInfo(dbs, CDbl(usage.EmailSizeKb), UserDBQuotaTypes.Emails, persId)
                     UpdateItemDbInfo(dbs, CDbl(usage.EmailAttachmentSizeKb), UserDBQuotaTypes.EmailAttachments, persId)
-                    UpdateItemDbInfo(dbs, CDbl(usage.ActivitiesSizeKb - usage.EmailSizeKb), UserDBQuotaTypes.ActivitiesSize, persId)
-                    UpdateItemDbInfo(dbs, CDbl(usage.ActivityAttachmentSizeKb - usage.EmailAttachmentSizeKb), UserDBQuotaTypes.ActivitiesAttachments, persId)
+                    UpdateItemDbInfo(dbs, CDbl(usage.ActivitiesSizeKb - usage.EmailSizeKb), UserDBQuotaTypes.Activities, persId)
+                    UpdateItemDbInfo(dbs, CDbl(usage.ActivityAttachmentSizeKb - usage.EmailAttachmentSizeKb), UserDBQuotaTypes.ActivityAttachments, persId)
                     ' This holds for every entry created from documents and for activity entries
                     ' keyed by a person. It fails for team entries built from activities, because
                     ' their PersonnelId stays 0, so those get no document figures.
                     If usage.PersonnelId = persId Then
                         '' Documents attributable to this user and not to particular team.
                         UpdateItemDbInfo(dbs, CDbl(usage.DocumentSizeKb + usage.AttachmentSizeKb), UserDBQuotaTypes.Documents, persId)
-                        UpdateItemDbInfo(dbs, CDbl(usage.AttachmentSizeKb), UserDBQuotaTypes.DocumentAttachments, persId)
-                        UpdateItemDbInfo(dbs, CDbl(usage.DocumentSizeKb), UserDBQuotaTypes.DocumentFiles, persId)
-                        UpdateItemDbInfo(dbs, CDbl(usage.ArchivedDocumentSizeKb + usage.ArchivedAttachmentSizeKb), UserDBQuotaTypes.DocumentArchive, persId)
+                        UpdateItemDbInfo(dbs, CDbl(usage.AttachmentSizeKb), UserDBQuotaTypes.Attachments, persId)
+                        UpdateItemDbInfo(dbs, CDbl(usage.DocumentSizeKb), UserDBQuotaTypes.Documents, persId)
+                        UpdateItemDbInfo(dbs, CDbl(usage.ArchivedDocumentSizeKb + usage.ArchivedAttachmentSizeKb), UserDBQuotaTypes.ArchivedDocuments, persId)
                     End If
                 Else
                     Portal.Trace.Log($"Db usage for unassigned items: crmdocuments {usage.DocumentSizeKb}, attachments {usage.AttachmentSizeKb}, activities {usage.ActivitiesSizeKb}", Me)

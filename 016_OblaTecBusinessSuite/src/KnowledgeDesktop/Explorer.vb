@@ -1569,7 +1569,7 @@ Namespace KnowledgeDesktop
             If IsMainExplorer() AndAlso e.Name = "ActionRestrictionQuery" AndAlso e.StringArgument("ActionKey") = "CopyItem" Then
                 'view is no longer "draggable" but we still want to copy views
                 Try
-                    e.Argument("Restriction") = OblaTec.BW2Browser.Infos.ActionInfo.ActionRestrictionStyle.Normal
+                    e.Argument("Restriction") = OblaTec.BW2Browser.Infos.ActionInfo.ActionRestrictionStyle.None
                     e.Handled = True
                 Catch
                 End Try
@@ -2062,7 +2062,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
 
                                     ' Objects that are not items need System permission. Item
                                     ' objects need Read permission on the open item.
-                                    If boi.Type = Infos.BusinessObjectInfo.ObjectType.NotItem Then
+                                    If boi.Type = Infos.BusinessObjectInfo.ObjectType.Overview Then
                                         If Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.System, boi, 0, Nothing) Then
                                             SetHidden(innertable, i)
                                             hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
@@ -2936,7 +2936,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                 AddHandler m.OnClick, AddressOf ShowRecycleBinOnMenuItemClick
             End If
 
-            Me.Host.StatusBar.DrawCaptions = Controls.ToolBar.DrawCaptionStyle.Selected
+            Me.Host.StatusBar.DrawCaptions = Controls.ToolBar.DrawCaptionStyle.Particular
             Me.Host.StatusBar.Add(Me.Menus("ShowRecycleBin"))
             Me.Host.StatusBar.AddSeparator()
 

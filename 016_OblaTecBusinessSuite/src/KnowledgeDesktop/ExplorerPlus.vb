@@ -415,7 +415,7 @@ Public Class ExplorerPlus
         Dim newHeight As Integer = 25
         newHeight = Me.Host.Skin.ControlSkin.GetExplorerHeight
         Me.Host.SplitterPosVertical = newHeight
-        Me.Host.AllowedSplitterFeature(OblaTec.BW2Browser.Skin.SplitterDirection.Vertical) = OblaTec.BW2Browser.Skin.SplitterFeature.FixedAnchor
+        Me.Host.AllowedSplitterFeature(OblaTec.BW2Browser.Skin.SplitterDirection.Vertical) = OblaTec.BW2Browser.Skin.SplitterFeature.None
         UpdateExplorerViewFilter()
     End Sub
 
@@ -566,8 +566,8 @@ Public Class ExplorerPlus
         view.Filters.Filter()
 
         view.SortIndexes.Clear()
-        view.SortIndexes.Add("View_Order", False, SortAsDataTypes.General)
-        view.SortIndexes.Add("View_Caption", False, SortAsDataTypes.General)
+        view.SortIndexes.Add("View_Order", False, SortAsDataTypes.asNormal)
+        view.SortIndexes.Add("View_Caption", False, SortAsDataTypes.asNormal)
         view.SortIndexes.Sort()
 
         ' The tab menu is built only once. Later calls only update which tab item is enabled.
@@ -725,8 +725,8 @@ Public Class ExplorerPlus
                 End If
             Next
             t.SortIndexes.Clear()
-            t.SortIndexes.Add("View_Order", False, SortAsDataTypes.General)
-            t.SortIndexes.Add("View_Caption", False, SortAsDataTypes.General)
+            t.SortIndexes.Add("View_Order", False, SortAsDataTypes.asNormal)
+            t.SortIndexes.Add("View_Caption", False, SortAsDataTypes.asNormal)
             t.SortIndexes.Sort()
 
 

@@ -151,9 +151,9 @@ Public Class ExternalEmployee
 	Protected Overrides Function FindLetterSalutationProperty(SalutationType As Nortavex.Business.Common.SalutationType) _
 			As OblaTec.BW2Browser.BusinessObjects.BusinessProperty
 		Select Case SalutationType
-			Case Nortavex.Business.Common.SalutationType.Letter1
+			Case Nortavex.Business.Common.SalutationType.Letter
 				Return Me.Properties("Personnel_LetterSalutation1")
-			Case Nortavex.Business.Common.SalutationType.Letter2
+			Case Nortavex.Business.Common.SalutationType.Email
 				Return Me.Properties("Personnel_LetterSalutation2")
 			' Only Letter1 and Letter2 have a property; every other type gets Nothing.
 			Case Else

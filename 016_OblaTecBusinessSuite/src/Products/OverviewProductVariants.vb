@@ -60,7 +60,7 @@ Namespace Products
                             New BackgroundProcessSettings() With {
                                 .IsAutoDispose = True,
                                 .IsAllowCancel = False,
-                                .KeepOpenOptions = BackgroundProcessKeepOpenOptions.All
+                                .KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompleted
                             },
                             Sub(backgroundBrocess As OblaTec.BW2Browser.IBackgroundProcess, interactive As OblaTec.BW2Browser.IInteractive)
 

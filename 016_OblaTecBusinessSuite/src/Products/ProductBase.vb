@@ -1581,10 +1581,10 @@ WHERE
 
     Protected Overridable Sub OnAddProductVariantsRules(TG As Controls.TreeGrid)
         TG.Rules.Clear()
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusToDate"), Controls.TreeGridRules.RuleOperator.IsGreaterThanOrEquals, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusFromDate"), Controls.TreeGridRules.RuleOperator.IsLessThanOrEquals, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Is, "[{GetItemIDByGUID(81dfb0c7-6e89-4afc-9f7c-fe6e4dd0f15a)}]",,, Drawing.Color.Green)
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Is, "[{GetItemIDByGUID(57b25a8a-8b2c-497d-8fe1-fcc88fdf4552)}]",,, Drawing.Color.Blue)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusToDate"), Controls.TreeGridRules.RuleOperator.BiggerEqual, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusFromDate"), Controls.TreeGridRules.RuleOperator.SmallerEqual, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Equal, "[{GetItemIDByGUID(81dfb0c7-6e89-4afc-9f7c-fe6e4dd0f15a)}]",,, Drawing.Color.Green)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Equal, "[{GetItemIDByGUID(57b25a8a-8b2c-497d-8fe1-fcc88fdf4552)}]",,, Drawing.Color.Blue)
         TG.Rules.TranslateValues()
     End Sub
 
@@ -1721,7 +1721,7 @@ WHERE
 
     Protected Overridable Sub OnAddGenProductInfoRules(TG As Controls.TreeGrid)
         TG.Rules.Clear()
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ItemAdditional_Status_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Is, "[{GetItemIDByGUID(b0548d35-3a4f-44a7-a2e0-8280d189774f)}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ItemAdditional_Status_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Equal, "[{GetItemIDByGUID(b0548d35-3a4f-44a7-a2e0-8280d189774f)}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
         TG.Rules.TranslateValues()
     End Sub
 

@@ -138,7 +138,7 @@ Namespace Products
                     ' The Exists check keeps repeated refreshes from adding the sort index more
                     ' than once.
                     If Not rd.Table.SortIndexes.Exists(index) Then
-                        rd.Table.SortIndexes.Add("ItemAttribute_SortOrder", False, OblaTec.BW2Browser.Tools.SortAsDataTypes.Integer)
+                        rd.Table.SortIndexes.Add("ItemAttribute_SortOrder", False, OblaTec.BW2Browser.Tools.SortAsDataTypes.asNumber)
                     End If
                     rd.Table.SortIndexes.Sort()
 
@@ -324,7 +324,7 @@ Namespace Products
                 For x As Integer = 0 To iCount - 1
                     Dim s As String = br.ReadString()
                     Dim bo As BusinessObjectInfo = Me.Portal.ConfigurationInfo.BusinessObjectInfos(s)
-                    Me.Portal.ImportTable(br, dbs, False, bo, True, BusinessObjectInfo.ExportDataStyle.AllData, iti)
+                    Me.Portal.ImportTable(br, dbs, False, bo, True, BusinessObjectInfo.ExportDataStyle.Synchronize, iti)
                 Next
 
                 ' References that could not be resolved during import are queued under this key

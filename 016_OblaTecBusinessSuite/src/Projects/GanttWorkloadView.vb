@@ -280,7 +280,7 @@ Namespace Projects
                                 endDate = New Date(CLng(dateFilters(1)))
                             End If
                         End If
-                    ElseIf selectedFilter.Datatype = FilterDatatype.ItemObject AndAlso selectedFilter.FilterType = FilterType.Browse AndAlso String.CompareOrdinal("bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", selectedFilter.BrowseGuid) = 0 Then
+                    ElseIf selectedFilter.Datatype = FilterDatatype.Number AndAlso selectedFilter.FilterType = FilterType.Browse AndAlso String.CompareOrdinal("bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", selectedFilter.BrowseGuid) = 0 Then
                         ' A semicolon-separated list of employee IDs. Each part is converted to
                         ' Long, so a non-numeric part throws.
                         Dim employeeFilters = If(selectedFilter.ExtKey IsNot Nothing, Split(selectedFilter.ExtKey, ";"), Nothing)

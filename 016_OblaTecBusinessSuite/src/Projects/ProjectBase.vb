@@ -416,8 +416,8 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 							' Undefined). Other drop intentions still pass.
 							If .DropTarget_BOID <> 0 Then
 								If Not Me.Portal.ConfigurationInfo.BusinessObjectInfos(.DropTarget_BOID).IsInGroup("a048a3b5-f60a-44be-92ac-c4724e9b73b9") Then
-									If .DropIntention = DropIntention.ChildNeeded OrElse
-									   .DropIntention = DropIntention.Undefined Then
+									If .DropIntention = DropIntention.DropAsLastChild OrElse
+									   .DropIntention = DropIntention.DropAsFirstChild Then
 										.DropEffect = DragDropEffects.None
 										.DropAllowed = False
 										e.Handled = True
@@ -431,8 +431,8 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 						With DirectCast(e, DragDropEvent)
 							If .DropTarget_BOID <> 0 Then
 								If Not Me.Portal.ConfigurationInfo.BusinessObjectInfos(.DropTarget_BOID).IsInGroup("a048a3b5-f60a-44be-92ac-c4724e9b73b9") Then
-									If .DropIntention = DropIntention.ChildNeeded OrElse
-									   .DropIntention = DropIntention.Undefined Then
+									If .DropIntention = DropIntention.DropAsLastChild OrElse
+									   .DropIntention = DropIntention.DropAsFirstChild Then
 										.DropAllowed = False
 										e.Handled = True
 										Exit Sub
@@ -555,7 +555,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 				.Title = "GenerateInvoices",
 				.IsAutoDispose = True,
 				.IsAllowCancel = False,
-				.KeepOpenOptions = BackgroundProcessKeepOpenOptions.UntilSuccessfullyDone Or BackgroundProcessKeepOpenOptions.OnError
+				.KeepOpenOptions = BackgroundProcessKeepOpenOptions.None Or BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed
 			}
 
 			projectItem.ExecuteAsBackgroundProcess(backgroundSettings,
@@ -1248,7 +1248,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 				For ix As Integer = 0 To childCount - 1
 					Dim guid As String = br.ReadString
 					boi = Portal.ConfigurationInfo.BusinessObjectInfos(guid)
-					Portal.ImportTable(br, Dbs, False, boi, True, BusinessObjectInfo.ExportDataStyle.ExportAll, ibti)
+					Portal.ImportTable(br, Dbs, False, boi, True, BusinessObjectInfo.ExportDataStyle.Synchronize, ibti)
 				Next
 
 				' References that could not be set during import are resolved before the script

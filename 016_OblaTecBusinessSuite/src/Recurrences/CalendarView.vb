@@ -95,7 +95,7 @@ Public Class CalendarView
 
             oFilter.BrowseGuid = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e"
             oFilter.CaptionKey = "personnels"
-            oFilter.Datatype = BW2Browser.BusinessObjects.FilterDatatype.IntegerList
+            oFilter.Datatype = BW2Browser.BusinessObjects.FilterDatatype.Number
             ' ExtKey carries the participant ID; the restriction refers to it only through
             ' placeholders.
             oFilter.ExtKey = lngParticipatingUserID.ToString()

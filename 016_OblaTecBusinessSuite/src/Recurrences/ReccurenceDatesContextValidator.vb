@@ -25,8 +25,8 @@ Public Class ReccurenceDatesContextValidator
         End If
         If "Recurrence_DateStart".Equals(propertyName) OrElse "Recurrence_DateEnd".Equals(propertyName) OrElse "BlockDate_Date".Equals(propertyName) Then
             If properties.Exists("Recurrence_TimeStart") Then
-                Dim time As Date = If(valueKind = ContextValidatorValueKind.OriginalValue, CDate(properties("Recurrence_TimeStart").OriginalValue), CDate(properties("Recurrence_TimeStart").Value))
-                Dim dateStart As Date = If(valueKind = ContextValidatorValueKind.OriginalValue, CDate(properties(propertyName).OriginalValue), CDate(properties(propertyName).Value))
+                Dim time As Date = If(valueKind = ContextValidatorValueKind.Original, CDate(properties("Recurrence_TimeStart").OriginalValue), CDate(properties("Recurrence_TimeStart").Value))
+                Dim dateStart As Date = If(valueKind = ContextValidatorValueKind.Original, CDate(properties(propertyName).OriginalValue), CDate(properties(propertyName).Value))
                 ' Only the day part counts, and the time of day always comes from
                 ' Recurrence_TimeStart. Example: 01:00 in a UTC+2 client zone is 23:00 the
                 ' previous day on a UTC server, so conversion is required.

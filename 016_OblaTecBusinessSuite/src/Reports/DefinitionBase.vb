@@ -248,7 +248,7 @@ Public Class DefinitionBase
                 Dim Document As OfficeIntegration.Word.Document = Nothing
                 Try
                     TestFile &= ".doc"
-                    Document = New OfficeIntegration.Word.Document(Portal, TestFile, AccessMethod.Create)
+                    Document = New OfficeIntegration.Word.Document(Portal, TestFile, AccessMethod.CreateOrOverride)
                     Document.Close(True)
                     Document = Nothing
                 Catch ex As Exception
@@ -263,7 +263,7 @@ Public Class DefinitionBase
                 Dim Document As OfficeIntegration.Excel.Workbook = Nothing
                 Try
                     TestFile &= ".xls"
-                    Document = New OfficeIntegration.Excel.Workbook(Portal, TestFile, AccessMethod.Create)
+                    Document = New OfficeIntegration.Excel.Workbook(Portal, TestFile, AccessMethod.CreateOrOverride)
                     Document.Close(True)
                     Document = Nothing
                 Catch ex As Exception

@@ -1556,7 +1556,7 @@ Namespace Reports
                         PrintActiveReport(ShowPrinterDialog, UsePrinterName, numberOfCopies)
                     Case ReportType.Word
                         For i As Integer = 1 To numberOfCopies
-                            CType(m_Document, Word.Reports.ReportBase).Print(Tools.OfficeIntegration.Word.Document.PrintRange.All)
+                            CType(m_Document, Word.Reports.ReportBase).Print(Tools.OfficeIntegration.Word.Document.PrintRange.Document)
                         Next
                     Case ReportType.Excel
                         For i As Integer = 1 To numberOfCopies

@@ -274,15 +274,15 @@ Namespace Reports
 
 			For i As Integer = 0 To codes.GetUpperBound(0)
 				Dim prnName As String = CType(Properties("PrinterName_" & codes(i)).Value, String)
-				Portal.User.SetPlattformSetting("PrinterMapping." & codes(i), BW2Browser.Infos.User.PlattformSettingLevel.User, prnName)
+				Portal.User.SetPlattformSetting("PrinterMapping." & codes(i), BW2Browser.Infos.User.PlattformSettingLevel.Portal, prnName)
 			Next
 
 
 			For i As Integer = 0 To printers.GetUpperBound(0)
 				' Saved as whole thousandths; Convert.ToInt32 rounds halves to even, so 1.2345
 				' becomes 1234. An unset value saves as 0.
-				Portal.User.SetPlattformSetting("PrinterMapping.OffsetX." & printers(i), BW2Browser.Infos.User.PlattformSettingLevel.User, CStr(Convert.ToInt32(CDec(Properties("PrinterOffsetX_" & printers(i)).Value) * 1000D)))
-				Portal.User.SetPlattformSetting("PrinterMapping.OffsetY." & printers(i), BW2Browser.Infos.User.PlattformSettingLevel.User, CStr(Convert.ToInt32(CDec(Properties("PrinterOffsetY_" & printers(i)).Value) * 1000D)))
+				Portal.User.SetPlattformSetting("PrinterMapping.OffsetX." & printers(i), BW2Browser.Infos.User.PlattformSettingLevel.Portal, CStr(Convert.ToInt32(CDec(Properties("PrinterOffsetX_" & printers(i)).Value) * 1000D)))
+				Portal.User.SetPlattformSetting("PrinterMapping.OffsetY." & printers(i), BW2Browser.Infos.User.PlattformSettingLevel.Portal, CStr(Convert.ToInt32(CDec(Properties("PrinterOffsetY_" & printers(i)).Value) * 1000D)))
 			Next
 
 			' Persisted once, after all printer codes and offsets are set.

@@ -176,7 +176,7 @@ Namespace SalesPurchaseBase
 			' server's current time.
 			If Me.Properties("PaymentOrder_Status_Dimension_ID").HasChanged = True Then
 				If StatusId = Nortavex.Business.Constants.Purchase.Dimensions.DocumentStatusReleased.ID Then
-					dbs.AddIf(DBCondition.IsNotNull, "SELECT BankAccount_Ebics_ExternalConnector_ID FROM terpBankAccounts WHERE BankAccount_ID=" & CLng(Properties("PaymentOrder_BankAccount_ID").Value))
+					dbs.AddIf(DBCondition.NonEmpty, "SELECT BankAccount_Ebics_ExternalConnector_ID FROM terpBankAccounts WHERE BankAccount_ID=" & CLng(Properties("PaymentOrder_BankAccount_ID").Value))
 					dbs.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_ScheduledDate = DATEADD(SECOND, 15, GETDATE()) FROM terpJobEngineEntries WHERE JobEngineEntry_ProcessorCommand_ID IS NULL AND JobEngineEntry_ProcessorJob_ID=" & Nortavex.Business.Constants.Connectivity.Objects.JobDefinitionEbicsSendOrder.Id)
 					dbs.AddEndIf()
 				End If
@@ -295,7 +295,7 @@ AND {5}PaymentOrderItem_Status IN (
 								' during confirmation. An exception leaves the restriction as the
 								' base class set it.
 								If Me.ReadOnly Then
-									cea.Argument("Restriction") = Infos.ActionInfo.ActionRestrictionStyle.Disabled
+									cea.Argument("Restriction") = Infos.ActionInfo.ActionRestrictionStyle.Disable
 									cea.Handled = True
 								End If
 							Catch

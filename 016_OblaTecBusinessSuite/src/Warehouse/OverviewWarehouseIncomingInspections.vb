@@ -43,7 +43,7 @@ Namespace Warehouse
             Dim b As Integer
 
             tg = Host.Control("TreeGridSearchResult")
-            tg.InlineEditingMethod = TreeGrid.EditingMethod.InlineImmediatly
+            tg.InlineEditingMethod = TreeGrid.EditingMethod.AlwaysOpen
             b = tg.ToolBar.AddCell(False)
             ' The purchase order button goes into the new toolbar cell created just before.
             tg.ToolBar.Add(Menus("PurchaseOrders"), True, b)

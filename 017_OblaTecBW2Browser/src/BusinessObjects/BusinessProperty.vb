@@ -32,6 +32,9 @@ Namespace BusinessObjects
             tBytes = 9
             tBinary = 10
             tArrayOfLong = 11
+            ' Attribute kinds that part 016 tells apart from tID (a characteristic, a person of one dimension).
+            Characteristic = 12
+            CompositeItem = 13
         End Enum
 
 

@@ -113,6 +113,9 @@ Public Class BusinessObjectInfo
         Databound
         ''' <summary>A dialog: its items are shown and filled in but never stored.</summary>
         Dialog
+        ' Object kinds that part 016 tests for.
+        Message
+        Folder
     End Enum
 
     Public Enum ItemLockMethod As Byte

@@ -144,7 +144,7 @@ Namespace Catalogs.Export
             Dim RowIndex As Integer = GetCatalogStructureRowIndex(ID)
 
             r.TabStops.ClearAll()
-            r.TabStops.Add(14.92, Range.sParagraphFormat.sTabStops.TabStopAlignment.LeftAligned, Range.sParagraphFormat.sTabStops.TabLeader.Spaces)
+            r.TabStops.Add(14.92, Range.sParagraphFormat.sTabStops.TabStopAlignment.Left, Range.sParagraphFormat.sTabStops.TabLeader.Spaces)
             Dim t As OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document.WTables.Table = WD.Tables.AddToMainDocument(r, 1, 1)
 
             r = t.GetCell(1, 1)
@@ -164,9 +164,9 @@ Namespace Catalogs.Export
             ' These stops line up with the three tabs in PrintHeader2: the caption at 1, a dashed
             ' leader up to the right edge at 16, and the page number right-aligned at 17.
             r.TabStops.ClearAll()
-            r.TabStops.Add(1, Range.sParagraphFormat.sTabStops.TabStopAlignment.LeftAligned, Range.sParagraphFormat.sTabStops.TabLeader.Spaces)
-            r.TabStops.Add(16, Range.sParagraphFormat.sTabStops.TabStopAlignment.RightAligned, Range.sParagraphFormat.sTabStops.TabLeader.DashedLine)
-            r.TabStops.Add(17, Range.sParagraphFormat.sTabStops.TabStopAlignment.RightAligned, Range.sParagraphFormat.sTabStops.TabLeader.Spaces)
+            r.TabStops.Add(1, Range.sParagraphFormat.sTabStops.TabStopAlignment.Left, Range.sParagraphFormat.sTabStops.TabLeader.Spaces)
+            r.TabStops.Add(16, Range.sParagraphFormat.sTabStops.TabStopAlignment.Right, Range.sParagraphFormat.sTabStops.TabLeader.Dashes)
+            r.TabStops.Add(17, Range.sParagraphFormat.sTabStops.TabStopAlignment.Right, Range.sParagraphFormat.sTabStops.TabLeader.Spaces)
 
             PrintHeader2(WD, r, ID)
             r.Text = vbCrLf

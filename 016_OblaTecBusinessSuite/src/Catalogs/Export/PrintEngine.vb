@@ -346,7 +346,7 @@ Namespace Catalogs.Export
 					m_WordApp.InnerApplication.ActiveWindow.View.Type = 3
 
 					If Extension = PrintEngine.OutputFormat.Doc Then
-						WD.SaveAs(PrintFilesPath & "\" & FileName & GetFileExtension(PrintEngine.OutputFormat.Doc), Word.Document.SaveFormat.Doc)
+						WD.SaveAs(PrintFilesPath & "\" & FileName & GetFileExtension(PrintEngine.OutputFormat.Doc), Word.Document.SaveFormat.Document)
 					Else
 						WD.SaveAs(PrintFilesPath & "\" & FileName & GetFileExtension(PrintEngine.OutputFormat.HTML), Word.Document.SaveFormat.HTML)
 					End If
@@ -452,7 +452,7 @@ Namespace Catalogs.Export
 			Dim ColumnBreaks As Word.Range() = Word.Range.FindRanges(WD, "||ColumnBreak||")
 			For Each br As Word.Range In ColumnBreaks
 				tmNr += 1
-				br.InsertBreak(BreakType.SectionBreakContinuous)
+				br.InsertBreak(BreakType.SectionContinuous)
 			Next
 			If Portal.LogGetTables Then
 				Dim m As DateTime = DateTime.Now
@@ -1086,7 +1086,7 @@ Namespace Catalogs.Export
 
 				m_WordApp.InnerApplication.ActiveWindow.View.Type = 3
 				If Extension = PrintEngine.OutputFormat.Doc Then
-					wd.SaveAs(FileName & GetFileExtension(PrintEngine.OutputFormat.Doc), Word.Document.SaveFormat.Doc)
+					wd.SaveAs(FileName & GetFileExtension(PrintEngine.OutputFormat.Doc), Word.Document.SaveFormat.Document)
 				Else
 					wd.SaveAs(FileName & GetFileExtension(PrintEngine.OutputFormat.HTML), Word.Document.SaveFormat.HTML)
 				End If
@@ -1142,10 +1142,10 @@ Namespace Catalogs.Export
 							' The first existing part becomes the base document and never goes
 							' through BeforeInsert or AfterInsert, so it cannot open a column run.
 							If merged Is Nothing Then
-								merged = m_WordApp.AddDocument(fileName2Add, AccessMethod.NewDocument)
+								merged = m_WordApp.AddDocument(fileName2Add, AccessMethod.CreateOrOverride)
 								m_WordApp.InnerApplication.ActiveWindow.View.Type = 1
 							Else
-								Dim w As Word.Document = merged.Application.AddDocument(fileName2Add, AccessMethod.NewDocument)
+								Dim w As Word.Document = merged.Application.AddDocument(fileName2Add, AccessMethod.CreateOrOverride)
 								merged.Application.InnerApplication.ActiveWindow.View.Type = 1
 								Try
 
@@ -1303,7 +1303,7 @@ Namespace Catalogs.Export
 		Private Sub BeforeInsert(ByVal WD As Word.Document, ByVal r As Word.Range, ByVal ToNextPage As Boolean, ByVal CurrentColsCount As Integer, ByRef ColsCount As Integer, ByRef InColumnModus As Boolean)
 			Dim needInsertnewSection As Boolean = False
 			If ToNextPage Then
-				AddBreak(WD, r, BreakType.SectionBreakNextPage)
+				AddBreak(WD, r, BreakType.SectionNextPage)
 				If InColumnModus Then
 					InColumnModus = False
 					needInsertnewSection = True
@@ -1311,14 +1311,14 @@ Namespace Catalogs.Export
 			Else
 				If InColumnModus Then
 					If ColsCount < CurrentColsCount Then
-						AddBreak(WD, r, BreakType.SectionBreakContinuous)
+						AddBreak(WD, r, BreakType.SectionContinuous)
 					Else
 						InColumnModus = False
-						AddBreak(WD, r, BreakType.SectionBreakEven)
+						AddBreak(WD, r, BreakType.SectionEvenPage)
 						needInsertnewSection = True
 					End If
 				Else
-					AddBreak(WD, r, BreakType.SectionBreakEven)
+					AddBreak(WD, r, BreakType.SectionEvenPage)
 				End If
 			End If
 			' Split is called with 1 here and with the part's column count in AfterInsert.

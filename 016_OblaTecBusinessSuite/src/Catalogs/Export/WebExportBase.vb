@@ -262,11 +262,11 @@ Namespace Catalogs.Export
             End If
 
             'Copy description
-            Dim WordDoc As New OfficeIntegration.Word.Document(m_Engine.BusinessItem.Portal, WebFilesPath & "\tmpDescription.doc", AccessMethod.CreateNew)
+            Dim WordDoc As New OfficeIntegration.Word.Document(m_Engine.BusinessItem.Portal, WebFilesPath & "\tmpDescription.doc", AccessMethod.CreateOrOverride)
             OfficeIntegration.Word.Range.Paste(WordDoc.Application.InnerApplication.Selection.Range)
             WordDoc.Application.InnerApplication.ActiveWindow.View.Type = 3
             ' Saved as UTF-8 and read back as UTF-8; both encodings must stay the same.
-            WordDoc.SaveEncodedAs(WebFilesPath & "\tmpDescription.htm", Word.Document.SaveFormat.wdFormatHTML, Word.Document.Encoding.wdEncodingUTF8)
+            WordDoc.SaveEncodedAs(WebFilesPath & "\tmpDescription.htm", Word.Document.SaveFormat.HTML, Word.Document.Encoding.UTF8)
             WordDoc.Close(False)
             WordDoc = Nothing
             Dim FS As New FileStream(WebFilesPath & "\tmpDescription.htm", FileMode.Open)

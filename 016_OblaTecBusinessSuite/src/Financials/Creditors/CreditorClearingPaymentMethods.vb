@@ -245,10 +245,10 @@ WHERE PurchaseDocument_ID IN ({String.Join(",", parameters.DocumentIds)})")
                 ' AddIf and AddElseIf are evaluated when the script executes, not now. Both
                 ' documents are queued, only one branch runs, and a zero BalanceCC creates
                 ' neither.
-                dbs.AddIf(DBCondition.CheckQuery, $"SELECT 1 WHERE [{{ResultSet.saldo_{creditorAccountId}.BalanceCC}}] > 0")
+                dbs.AddIf(DBCondition.NonEmpty, $"SELECT 1 WHERE [{{ResultSet.saldo_{creditorAccountId}.BalanceCC}}] > 0")
                 CreateExchangeRateProfitLossDocument(dbs, companyId, companySiteId, accountID, currencyID, clearingGuid, paymentDate, creditorAccountId, True)
 
-                dbs.AddElseIf(DBCondition.CheckQuery, $"SELECT 1 WHERE [{{ResultSet.saldo_{creditorAccountId}.BalanceCC}}] < 0")
+                dbs.AddElseIf(DBCondition.NonEmpty, $"SELECT 1 WHERE [{{ResultSet.saldo_{creditorAccountId}.BalanceCC}}] < 0")
                 CreateExchangeRateProfitLossDocument(dbs, companyId, companySiteId, accountID, currencyID, clearingGuid, paymentDate, creditorAccountId, False)
                 dbs.AddEndIf()
             Next

@@ -22,7 +22,7 @@ Namespace Financials.Creditors
                    Me.Properties(Prefix & "Document_Edit_Status_Dimension_ID").HasChanged Then
 
                     Dim postingPeriodPermissionService = Nortavex.ContainerFactory.GetItem(Of Nortavex.Business.Finance.PostingPeriod.IPostingPeriodPermissionService)()
-                    If Not postingPeriodPermissionService.HasPermission(Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.Book, Me.DocumentDate, Me.CompanyId, Me.CompanySiteId) Then
+                    If Not postingPeriodPermissionService.HasPermission(Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.Creditors, Me.DocumentDate, Me.CompanyId, Me.CompanySiteId) Then
                         Throw New OblaTec.BW2Browser.BusinessObjects.BW2CancelledException("NoBookingCauseOfLimitation")
                     End If
 
@@ -39,7 +39,7 @@ Namespace Financials.Creditors
                     Me.Properties(Prefix & "Document_CompanySite_ID").HasChanged) Then
 
                     Dim postingPeriodPermissionService = Nortavex.ContainerFactory.GetItem(Of Nortavex.Business.Finance.PostingPeriod.IPostingPeriodPermissionService)()
-                    If Not postingPeriodPermissionService.HasPermission(Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.Book,
+                    If Not postingPeriodPermissionService.HasPermission(Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.Creditors,
                                                                         CDate(Me.Properties(Prefix & "Document_Date").OriginalValue),
                                                                         CLng(Me.Properties(Prefix & "Document_Company_ID").OriginalValue),
                                                                         CLng(Me.Properties(Prefix & "Document_CompanySite_ID").OriginalValue)) Then

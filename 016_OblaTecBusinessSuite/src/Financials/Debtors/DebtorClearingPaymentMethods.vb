@@ -278,12 +278,12 @@ WHERE SalesDocument_ID IN ({0})", String.Join(",", parameters.DocumentIds)))
 
 					' The sign of BalanceCC picks a gain or a loss document. A zero balance
 					' creates neither.
-					dbs.AddIf(DBCondition.ExpectAtLeastOneResult, "SELECT 1 WHERE [{ResultSet.saldo_" & financialAccountId & ".BalanceCC}] > 0")
+					dbs.AddIf(DBCondition.NonEmpty, "SELECT 1 WHERE [{ResultSet.saldo_" & financialAccountId & ".BalanceCC}] > 0")
 
 					CreateExchangeRateProfitLossDocument(dbs, companyId, companySiteId, accountID, currencyID, clearingGuid, paymentDate, financialAccountId, True)
 
 
-					dbs.AddElseIf(DBCondition.ExpectAtLeastOneResult, "SELECT 1 WHERE [{ResultSet.saldo_" & financialAccountId & ".BalanceCC}] < 0")
+					dbs.AddElseIf(DBCondition.NonEmpty, "SELECT 1 WHERE [{ResultSet.saldo_" & financialAccountId & ".BalanceCC}] < 0")
 
 					CreateExchangeRateProfitLossDocument(dbs, companyId, companySiteId, accountID, currencyID, clearingGuid, paymentDate, financialAccountId, False)
 

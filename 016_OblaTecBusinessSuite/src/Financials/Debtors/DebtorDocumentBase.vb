@@ -42,7 +42,7 @@ Namespace Financials.Debtors
                     Dim postingPeriodService As IPostingPeriodPermissionService = ContainerFactory.GetItem(Of IPostingPeriodPermissionService)()
                     ' Checked against the new values: the document must be allowed where it ends
                     ' up.
-                    If Not postingPeriodService.HasPermission(PostingPeriodPermissions.AddOrEditDocument, Me.DocumentDate, Me.CompanyId, Me.CompanySiteId) Then
+                    If Not postingPeriodService.HasPermission(PostingPeriodPermissions.Debtors, Me.DocumentDate, Me.CompanyId, Me.CompanySiteId) Then
                         ' Throwing rather than setting Cancel aborts the save with the
                         ' "NoBookingCauseOfLimitation" key.
                         Throw New OblaTec.BW2Browser.BusinessObjects.BW2CancelledException("NoBookingCauseOfLimitation")
@@ -60,7 +60,7 @@ Namespace Financials.Debtors
                      Properties(Prefix + "Document_CompanySite_ID").HasChanged Then
 
                     Dim postingPeriodService As IPostingPeriodPermissionService = ContainerFactory.GetItem(Of IPostingPeriodPermissionService)()
-                    If Not postingPeriodService.HasPermission(PostingPeriodPermissions.AddOrEditDocument,
+                    If Not postingPeriodService.HasPermission(PostingPeriodPermissions.Debtors,
                             CType(Properties(Prefix + "Document_Date").OriginalValue, Date),
                             CType(Properties(Prefix + "Document_Company_ID").OriginalValue, Long),
                             CType(Properties(Prefix + "Document_CompanySite_ID").OriginalValue, Long)) Then

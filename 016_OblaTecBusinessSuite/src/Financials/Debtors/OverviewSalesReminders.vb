@@ -40,7 +40,7 @@ Public Class OverviewSalesReminders
             m_FilterIDProductsNotUsed = Me.Portal.GetItemIDbyGUID("4d7a729d-ff68-4033-8eea-fa9823707d45") ' Products not used within last 1 years
             m_FilterIDProductVariants = Me.Portal.GetItemIDbyGUID("ad65d7a7-122b-4d41-be15-f8893705e788") ' Product variants based on sales period
             ' The IDs must be looked up first, because IsProductFilter compares against them.
-            Me.m_TGSalesReminders.FilterToolbar.GetFilters(FilterToolbar.CollectionType.Current).RemoveAll(AddressOf IsProductFilter)
+            Me.m_TGSalesReminders.FilterToolbar.GetFilters(FilterToolbar.CollectionType.Filters).RemoveAll(AddressOf IsProductFilter)
             Me.m_TGSalesReminders.FilterToolbar.ResumeUpdate()
 
         Catch ex As Exception

@@ -125,7 +125,7 @@ Namespace Financials.Documents
                     ' deletion. On failure, the date field gets focus so the user can pick a
                     ' bookable date.
                     Dim PostingPeriodPermissionSvc = ContainerFactory.GetItem(Of Business.Finance.PostingPeriod.IPostingPeriodPermissionService)
-                    If Not PostingPeriodPermissionSvc.HasPermission(Business.Finance.PostingPeriod.PostingPeriodPermissions.BookDocuments, DocumentDate, CompanyId, CompanySiteId) Then
+                    If Not PostingPeriodPermissionSvc.HasPermission(Business.Finance.PostingPeriod.PostingPeriodPermissions.GeneralLedger, DocumentDate, CompanyId, CompanySiteId) Then
                         ShowInformation(Of IInteractive)("NoBookingCauseOfLimitation", "Prime")
                         Properties("FinancialDocument_Date").SetFocus()
                         Exit Sub

@@ -168,7 +168,7 @@ Namespace Financials.Documents
 
         Protected Overrides Sub OnBeforeSave(ByRef Cancel As Boolean)
             If Cancel = False Then
-                If Not PostingPeriodPermissionService.HasPermission(PostingPeriodPermissions.Booking, DocumentDate, CompanyId, CompanySiteId) Then
+                If Not PostingPeriodPermissionService.HasPermission(PostingPeriodPermissions.GeneralLedger, DocumentDate, CompanyId, CompanySiteId) Then
                     Throw New BW2CancelledException("NoBookingCauseOfLimitation", Nothing)
                 End If
                 If Me.ID <> 0 Then
@@ -181,7 +181,7 @@ Namespace Financials.Documents
                         Dim oldCompanySite As Long = CLng(Properties("FinancialDocument_CompanySite_ID").OriginalValue)
 
                         'checking for the OriginalValue of date (when it could be changed)
-                        If Not ContainerFactory.GetItem(Of IPostingPeriodPermissionService)(Nothing).HasPermission(PostingPeriodPermissions.Booking, oldDate, OldCompany, oldCompanySite) Then
+                        If Not ContainerFactory.GetItem(Of IPostingPeriodPermissionService)(Nothing).HasPermission(PostingPeriodPermissions.GeneralLedger, oldDate, OldCompany, oldCompanySite) Then
                             Throw New BW2CancelledException("NoBookingCauseOfLimitation", Nothing)
                         End If
                     End If
@@ -270,7 +270,7 @@ Namespace Financials.Documents
                         ' break.
                         If callerInfo Is Nothing Then
                             ' check edit copy only if implementing action is not triggered via keyboard (this kind of document can not be deleted using keyboard)
-                            checkScript.AddIf(DBCondition.False, "SELECT FinancialDocument_ID FROM terpFinancialDocuments WHERE FinancialDocument_Source_FinancialDocument_ID IS NOT NULL AND FinancialDocument_ID = " & ItemID)
+                            checkScript.AddIf(DBCondition.Empty, "SELECT FinancialDocument_ID FROM terpFinancialDocuments WHERE FinancialDocument_Source_FinancialDocument_ID IS NOT NULL AND FinancialDocument_ID = " & ItemID)
                         End If
                         checkScript.AddSelect(blockDefinitions(0)(0), "SELECT 1 FROM terpFinancialDocuments JOIN terpCompanies ON Company_ID = FinancialDocument_Company_ID WHERE Company_Active = 0 AND FinancialDocument_ID IN (" & String.Join(",", validateIds) & ")")
                         checkScript.AddSelect(blockDefinitions(1)(0), "SELECT 1 FROM terpFinancialDocuments JOIN terpFinancialDocumentsItems ON FinancialDocument_ID = FinancialDocumentItem_FinancialDocument_ID WHERE FinancialDocumentItem_FinancialTransfer_ID IS NOT NULL AND FinancialDocument_ID IN (" & String.Join(",", validateIds) & ")")
@@ -307,7 +307,7 @@ Namespace Financials.Documents
                         If results.GetTable(blockDefinitions(5)(0)) IsNot Nothing Then
                             'in this block also check whether there is no document with closed period, but disregarding within the document and the current one, that's why it can't be done on document save level
                             Dim permissionService As IPostingPeriodPermissionService = ContainerFactory.GetItem(Of IPostingPeriodPermissionService)(Nothing)
-                            If results.GetTable(blockDefinitions(5)(0)).GetTableRows.Any(Function(x) Not permissionService.HasPermission(PostingPeriodPermissions.Booking,
+                            If results.GetTable(blockDefinitions(5)(0)).GetTableRows.Any(Function(x) Not permissionService.HasPermission(PostingPeriodPermissions.GeneralLedger,
                                                                                                                   x.AsDateTime("FinancialDocument_Date"),
                                                                                                                   x.AsInt64("FinancialDocument_Company_ID"),
                                                                                                                   x.AsInt64("FinancialDocument_CompanySite_ID"))) Then
@@ -367,7 +367,7 @@ Namespace Financials.Documents
             ' If block runs only when a released document has an expense, and it then clears the
             ' expense transfer and recomputes the closed status of its report.
             deleteInfo.BeforeDeleteDBScript.AddSelect("transferedexpense", $"SELECT Expense_ID FROM terpExpenses WHERE Expense_ID = (SELECT FinancialDocument_Expense_ID FROM terpFinancialDocuments WHERE FinancialDocument_ID={itemId} AND FinancialDocument_Status_Dimension_ID={FinancialDocumentStatus.ID.Released})")
-            deleteInfo.BeforeDeleteDBScript.AddIf(DBCondition.True, "transferedexpense")
+            deleteInfo.BeforeDeleteDBScript.AddIf(DBCondition.NonEmpty, "transferedexpense")
             deleteInfo.BeforeDeleteDBScript.AddSQL("UPDATE terpExpenses SET Expense_FinancialTransfer_ID=NULL WHERE Expense_ID = [{ResultSet.transferedexpense.Expense_ID}]")
             Services.ExpenseReport.UpdateClosedStatus(deleteInfo.BeforeDeleteDBScript, "(SELECT Expense_ExpenseReport_ID FROM terpExpenses WHERE Expense_ID = [{ResultSet.transferedexpense.Expense_ID}])")
             deleteInfo.BeforeDeleteDBScript.AddEndIf()
@@ -760,7 +760,7 @@ WHERE FinancialDocument_ID = {itemId}
                     For i As Integer = 0 To p - 1
                         Dim boi_guid As String = Reader.ReadString
                         BOI = itemPortal.ConfigurationInfo.BusinessObjectInfos(boi_guid)
-                        itemPortal.ImportTable(Reader, dbs, False, BOI, True, BusinessObjectInfo.ExportDataStyle.FullFarm, ITI)
+                        itemPortal.ImportTable(Reader, dbs, False, BOI, True, BusinessObjectInfo.ExportDataStyle.Synchronize, ITI)
                     Next i
 
                     Dim resolve As ArrayList = CType(dbs("ImportResolveLater"), ArrayList)

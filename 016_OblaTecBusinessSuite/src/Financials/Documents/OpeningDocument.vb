@@ -280,7 +280,7 @@ AND FinancialDocument_BOID <> {3}",
                 Case "UpdateAccountingEntries"
                     Dim tg As TreeGrid = Nothing
                     If PostingPeriodPermissionService.HasPermission(
-                        Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.FinancialDocumentsToBook,
+                        Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.GeneralLedger,
                         DocumentDate,
                         DocumentDateEnd,
                         CompanyId,
@@ -305,7 +305,7 @@ AND FinancialDocument_BOID <> {3}",
                     End If
                 Case "ChangeAccountingPeriod"
                     If PostingPeriodPermissionService.HasPermission(
-                        Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.FinancialDocumentsToBook,
+                        Nortavex.Business.Finance.PostingPeriod.PostingPeriodPermissions.GeneralLedger,
                         DocumentDate,
                         DocumentDateEnd,
                         CompanyId,

@@ -22,7 +22,7 @@ WHERE FinancialStatementItemRelation_FinancialStatementItem_ID = " & ID).GetTabl
     Next
 
     ' The item is saved as NotAssigned before the parent statement's status is recalculated.
-    Properties("FinancialStatementItem_Status").ManagedValue = FinancialStatementItemStatus.NotAssigned
+    Properties("FinancialStatementItem_Status").ManagedValue = FinancialStatementItemStatus.Open
     Save()
 
     ContainerFactory.GetItem(Of IFinancialStatementProcessor)(Nothing).UpdateFinancialStatementStatus(Parent.UniqueId)

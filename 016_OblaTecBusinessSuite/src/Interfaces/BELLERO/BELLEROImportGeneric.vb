@@ -303,7 +303,7 @@ Namespace Interfaces.BELLERO
             ProgressItem.Title = ProgressItem.GetCaptionByKey("Import '" & ImportType & "'")
             ProgressItem.AllowCancel = True
             ProgressItem.AskOnCancel = True
-            ProgressItem.KeepOpenOptions = BackgroundProcessKeepOpenOptions.Never
+            ProgressItem.KeepOpenOptions = BackgroundProcessKeepOpenOptions.None
             ' CloseProgressItem treats Blue as success. An import that changes the colour keeps
             ' its own final text.
             ProgressItem.ProgressColor = Drawing.Color.Blue

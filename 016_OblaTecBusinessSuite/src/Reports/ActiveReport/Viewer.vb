@@ -771,7 +771,7 @@ Namespace Reports.ActiveReport
                             Dim SubReportFilterKey As String = CStr(enumerator_Filters.Current)
                             Dim SubReportFilter As SubReportFilter = CType(Filters.Item(enumerator_Filters.Current), SubReportFilter)
                             Dim bolSubReportFilterSelected As Boolean = currentSubReportFilters.ContainsKey(enumerator_Filters.Current)
-                            Dim Item As BW2Browser.Tools.MenuItem = MItem_Option.Add(SubReportFilterKey, BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.Image, bolSubReportFilterSelected, SubReportFilter.CaptionKey)
+                            Dim Item As BW2Browser.Tools.MenuItem = MItem_Option.Add(SubReportFilterKey, BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.Button, bolSubReportFilterSelected, SubReportFilter.CaptionKey)
                             ' Filters preselected by the engine are registered by FullKey, so
                             ' HandleFilterSettings can later find and replace them.
                             If bolSubReportFilterSelected Then
@@ -821,7 +821,7 @@ Namespace Reports.ActiveReport
                     If SubReportInfos.CaptionKey <> "" Then
 
                         If SubReportInfos.OptionKey = "" Then
-                            MItem_SubReports.Add("SR_" & SubReportInfos.Name, BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.Image, SubReportInfos.Checked, SubReportInfos.CaptionKey, , SubReportInfos.CaptionKey).CustomData("SortKey") = Me.GetSortCaptionKey(SubReportInfos.CaptionKey, SubReportInfos.SectionName)
+                            MItem_SubReports.Add("SR_" & SubReportInfos.Name, BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.Button, SubReportInfos.Checked, SubReportInfos.CaptionKey, , SubReportInfos.CaptionKey).CustomData("SortKey") = Me.GetSortCaptionKey(SubReportInfos.CaptionKey, SubReportInfos.SectionName)
                         Else
                             If Not MItem_SubReports.KeyExists("OG_" & SubReportInfos.OptionKey) Then
                                 Dim s As String = Me.GetCaptionByKey(SubReportInfos.OptionKey)
@@ -829,7 +829,7 @@ Namespace Reports.ActiveReport
                                 ' option button of one group adjacent sort keys, with the checkbox
                                 ' first. The markers are cut off again before the items go onto
                                 ' the toolbar.
-                                MItem_SubReports.Add("OG_IsEnabled_" & SubReportInfos.OptionKey, BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.Image, SubReportInfos.Checked, s & "___1").CustomData("SortKey") = Me.GetSortCaptionKey(SubReportInfos.CaptionKey & "___1", SubReportInfos.SectionName)
+                                MItem_SubReports.Add("OG_IsEnabled_" & SubReportInfos.OptionKey, BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.Button, SubReportInfos.Checked, s & "___1").CustomData("SortKey") = Me.GetSortCaptionKey(SubReportInfos.CaptionKey & "___1", SubReportInfos.SectionName)
                                 MItem_SubReports.AddMenuButton("OG_" & SubReportInfos.OptionKey, s & "___2").CustomData("SortKey") = Me.GetSortCaptionKey(SubReportInfos.CaptionKey & "___2", SubReportInfos.SectionName)
                             End If
 

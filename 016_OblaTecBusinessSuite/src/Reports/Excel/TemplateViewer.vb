@@ -8,7 +8,7 @@ Namespace Reports.Excel
         Private m_RE As ReportEngine
 
         Public Sub New(R As ReportEngine)
-            MyBase.New(R.Portal, R.ReportFile, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.AM_Open)
+            MyBase.New(R.Portal, R.ReportFile, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
             m_RE = R
         End Sub
 

@@ -28,7 +28,7 @@ Namespace Reports.Word
 
 #Region "Constructor"
 			Sub New(ByVal R As ReportEngine)
-				MyBase.New(R.Portal, R.ReportFile, BW2Browser.Tools.OfficeIntegration.AccessMethod.Readwrite)
+				MyBase.New(R.Portal, R.ReportFile, BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 				Me.m_RE = R
 			End Sub
 #End Region
@@ -76,7 +76,7 @@ Namespace Reports.Word
 
 #Region "Constructor"
 		Sub New(ByVal R As ReportEngine)
-			MyBase.New(R.Portal, R.ReportFile, BW2Browser.Tools.OfficeIntegration.AccessMethod.Readwrite)
+			MyBase.New(R.Portal, R.ReportFile, BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 			Me.m_RE = R
 		End Sub
 #End Region

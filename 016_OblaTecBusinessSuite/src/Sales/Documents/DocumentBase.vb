@@ -1119,14 +1119,14 @@ Public MustInherit Class DocumentBase
                 Await Nortavex.Business.Common.ItemEmails.BusinessItemEmailServiceSelector.TryGetService(
                     UniqueId,
                     If(Constants.Common.Registry.ImmediatelySendItemEmails.Value,
-                   Nortavex.Business.Common.ItemEmails.BusinessItemEmailCreateMode.CreateAndSwitchToTask,
-                   Nortavex.Business.Common.ItemEmails.BusinessItemEmailCreateMode.CreateOnly)).CreateEmailAccordingToMode _
+                   Nortavex.Business.Common.ItemEmails.BusinessItemEmailCreateMode.OpenForEdit,
+                   Nortavex.Business.Common.ItemEmails.BusinessItemEmailCreateMode.SaveAsDraft)).CreateEmailAccordingToMode _
                     (New Nortavex.Business.Common.ItemEmails.BusinessItemEmailCommand With
                     {
                     .EmailType =
                     If(documentDeliveryTypeId = Constants.Sales.Dimensions.InvoiceDeliveryTypeWeblink.Id,
-                    Nortavex.Business.Common.ItemEmails.BusinessItemEmailType.BrowserLink,
-                Nortavex.Business.Common.ItemEmails.BusinessItemEmailType.Attachments),
+                    Nortavex.Business.Common.ItemEmails.BusinessItemEmailType.WebLink,
+                Nortavex.Business.Common.ItemEmails.BusinessItemEmailType.Attachment),
                     .UniqueId = UniqueId
                     })
             End If
@@ -1156,7 +1156,7 @@ Public MustInherit Class DocumentBase
 
         ' Several documents run in a background process. A failing document is logged and counted
         ' without stopping the others, while cancellation throws and stops the remaining ones.
-        Dim bg As New BackgroundProcessSettings With {.Title = "Deliver", .IsAutoDispose = True, .KeepOpenOptions = BackgroundProcessKeepOpenOptions.All}
+        Dim bg As New BackgroundProcessSettings With {.Title = "Deliver", .IsAutoDispose = True, .KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompleted}
         Await item.ExecuteAsBackgroundProcessAsync(bg,
             Async Function(backgroundProcess As IBackgroundProcess)
                 backgroundProcess.OnProgressChanged(New Nortavex.ProgressEventArgs(0, aci.RelatedItemIDRange.Length, String.Empty))

@@ -36,7 +36,7 @@ Namespace Sales.Documents
         ''' separate process.
         ''' </summary>
         Protected Sub ExecuteWithProgressItem(ByVal generateAction As Action(Of CancellationToken, Action(Of ProgressEventArgs)))
-            Parent.ExecuteAsBackgroundProcess(New BackgroundProcessSettings() With {.KeepOpenOptions = BackgroundProcessKeepOpenOptions.Both, .Title = "GenerateInvoices"}, Sub(backgroundProcess As IBackgroundProcess)
+            Parent.ExecuteAsBackgroundProcess(New BackgroundProcessSettings() With {.KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompleted, .Title = "GenerateInvoices"}, Sub(backgroundProcess As IBackgroundProcess)
                                                                                                                                                                      generateAction.Invoke(backgroundProcess.CancellationToken, AddressOf backgroundProcess.OnProgressChanged)
                                                                                                                                                                  End Sub)
         End Sub

@@ -384,7 +384,7 @@ AND EXISTS (
  WHERE SalesDocument_Project_ID = {projectId} AND SalesDocument_BOID = {BusinessObject.ID}
  AND SalesDocument_ID <> {If(ID <> 0, ID.ToString(), BW2Browser.BusinessObjects.ResolveID.GetResolverString(dbs, GUID))} AND SalesDocument_Edit_Status_Dimension_ID <> {SalesPurchaseBase.DocumentEditStatus.ID.Deleted}"
 						dbs.AddSelect("OpportunityOffers", sql)
-						dbs.AddIf(DBCondition.NE, "OpportunityOffers")
+						dbs.AddIf(DBCondition.NonEmpty, "OpportunityOffers")
 						dbs.AddSQL("UPDATE terpSalesDocuments SET SalesDocument_Offer_BudgetRelevant = 0" &
 						" WHERE SalesDocument_ID = [{ForEach.ResultSet.OpportunityOffers.SalesDocument_ID}]")
 						Portal.CurrentInstance.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.OpportunityOffers.SalesDocument_ID}]", "[{ForEachOther.SalesDocument_BOID}]", Long.MaxValue, Long.MaxValue, "", "")

@@ -40,7 +40,7 @@ Public Class OverviewSalesDocuments
                     ' The import cannot be cancelled from the progress window; it stays open only
                     ' on validation errors or cancel.
                     settings.IsAllowCancel = False
-                    settings.KeepOpenOptions = BackgroundProcessKeepOpenOptions.ValidationErrorsAndCancel
+                    settings.KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenAfterCancel
                     Me.ExecuteAsBackgroundProcess(settings, _
                                                  Sub(backgroundProcess As IBackgroundProcess, interactive As IInteractive)
                                                      ' Forwards import progress to the background process

@@ -99,7 +99,7 @@ Namespace Sales.Documents
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
             ' Created unchecked, so the delivered-only restriction is off until the user ticks it.
-            Menus.Add("RestrictToDeliveredOnly", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.Check, False, "RestrictToDeliveredOnly", "deliverynote", "")
+            Menus.Add("RestrictToDeliveredOnly", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, False, "RestrictToDeliveredOnly", "deliverynote", "")
         End Sub
 
         Protected Overrides Sub OnMenuItemClick(ByVal Key As String, ByVal button As System.Windows.Forms.MouseButtons)

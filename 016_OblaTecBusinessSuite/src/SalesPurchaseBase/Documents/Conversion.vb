@@ -338,7 +338,7 @@ Public MustInherit Class Conversion
             For i = 0 To (countItemBOs - 1)
                 Dim itemBoGuid As String = rd.ReadString
                 boi = portal.ConfigurationInfo.BusinessObjectInfos(itemBoGuid)
-                portal.ImportTable(rd, dbs, False, boi, True, BusinessObjectInfo.ExportDataStyle.NewItems, ti)
+                portal.ImportTable(rd, dbs, False, boi, True, BusinessObjectInfo.ExportDataStyle.ImportWithoutOverride, ti)
             Next
 
 

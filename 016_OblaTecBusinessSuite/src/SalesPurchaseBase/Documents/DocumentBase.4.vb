@@ -187,7 +187,7 @@ Namespace SalesPurchaseBase.Documents
 						' or purchase subtotal line. Other drop intentions pass through unchanged.
 						If tBOID <> Portal.ConfigurationInfo.BusinessObjectInfos(GUID_PURCHASE_LINE_SUBTOTAL).ID _
 						AndAlso tBOID <> Portal.ConfigurationInfo.BusinessObjectInfos(GUID_SALES_LINE_SUBTOTAL).ID _
-						AndAlso (evt.DropIntention = DropIntention.Child OrElse evt.DropIntention = DropIntention.Sibling) Then
+						AndAlso (evt.DropIntention = DropIntention.DropAsLastChild OrElse evt.DropIntention = DropIntention.DropAfter) Then
 							evt.DropEffect = System.Windows.Forms.DragDropEffects.None
 							evt.Handled = True
 						End If
@@ -199,14 +199,14 @@ Namespace SalesPurchaseBase.Documents
 						' the same conditions.
 						If tBOID <> Portal.ConfigurationInfo.BusinessObjectInfos(GUID_PURCHASE_LINE_SUBTOTAL).ID _
 						AndAlso tBOID <> Portal.ConfigurationInfo.BusinessObjectInfos(GUID_SALES_LINE_SUBTOTAL).ID _
-						AndAlso (evt.DropIntention = DropIntention.Child OrElse evt.DropIntention = DropIntention.Sibling) Then
+						AndAlso (evt.DropIntention = DropIntention.DropAsLastChild OrElse evt.DropIntention = DropIntention.DropAfter) Then
 							evt.DropAllowed = False
 							evt.Handled = True
 						ElseIf tBOID = Portal.ConfigurationInfo.BusinessObjectInfos(GUID_PURCHASE_LINE_SUBTOTAL).ID _
 						OrElse tBOID = Portal.ConfigurationInfo.BusinessObjectInfos(GUID_SALES_LINE_SUBTOTAL).ID Then
 							' Any drop onto a subtotal line becomes a child of it, whatever
 							' intention was requested.
-							evt.DropIntention = DropIntention.Child
+							evt.DropIntention = DropIntention.DropAsLastChild
 						End If
 						Return
 					End If

@@ -54,7 +54,7 @@ Namespace SalesPurchaseBase.Documents
                 & "FROM terpCurrencies WHERE Currency_ID IN (SELECT " & Prefix & "Document_Currency_ID FROM terp" & Prefix & "Documents WHERE " & Prefix & "Document_ID=" & DocumentIDSubquery & ")")
             ' Every later step, up to the AddEndIf at the end of the method, sits inside this
             ' condition on the document's currency row.
-            dbs.AddIf(DBCondition.ConditionTrue, "CurrencySplit")
+            dbs.AddIf(DBCondition.NonEmpty, "CurrencySplit")
             ' Derives CurrBase, CurrSplit and CurrCorr from the tax modulus. For 0.05, LOG10 is
             ' -1.30, so CurrBase = 10^2 = 100, CurrSplit = 5 and CurrCorr = 2. For 0.01 they are
             ' 100, 1 and 0, so the modulo step never changes the value.
@@ -175,7 +175,7 @@ Namespace SalesPurchaseBase.Documents
                     & " INNER JOIN terpCurrencies fac ON fac.Currency_ID=SalesDocumentItem_FAC_Currency_ID" _
                     & " WHERE SalesDocumentItem_ID = "
 
-                dbs.AddIf(DBCondition.ConditionTrue, "GroupDiscountLines")
+                dbs.AddIf(DBCondition.NonEmpty, "GroupDiscountLines")
                 ' The discount base is the net amounts of exclusive-tax lines plus net + tax of
                 ' inclusive-tax lines. It takes lines with the same IncludeInSum as the discount
                 ' line and leaves the line itself out. At 10% over an exclusive 100 and an
@@ -215,7 +215,7 @@ Namespace SalesPurchaseBase.Documents
                     dbs, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.GroupDiscountLines.SalesDocumentItem_ID}]", "[{ForEachOther.SalesDocumentItem_BOID}]", Long.MaxValue, Long.MaxValue, "", "")
                 dbs.AddEndIf()
 
-                dbs.AddIf(DBCondition.ConditionTrue, "ProductDiscountLines")
+                dbs.AddIf(DBCondition.NonEmpty, "ProductDiscountLines")
                 ' The product discount base is every IncludeInSum line whose product's
                 ' Product_Group_Dimension_ID equals this line's negative Item01 value. It is built
                 ' the same way as the group discount base.
@@ -254,7 +254,7 @@ Namespace SalesPurchaseBase.Documents
                 ' Runs after the group and product discounts, so its base already holds their
                 ' negative amounts when those lines have IncludeInSum = 1. This line itself is
                 ' left out.
-                dbs.AddIf(DBCondition.ConditionTrue, "OrderDiscountLine")
+                dbs.AddIf(DBCondition.NonEmpty, "OrderDiscountLine")
                 sSQLStatement = "UPDATE terpSalesDocumentsItems SET SalesDocumentItem_Amount = COALESCE(-dbo.BW2_BankersRound((SalesDocumentItem_DiscountPercent / 100 ) * "
                 sSQLStatement &= "("
                 sSQLStatement &= " COALESCE((SELECT SUM(t1.SalesDocumentItem_Amount) FROM terpSalesDocumentsItems t1"

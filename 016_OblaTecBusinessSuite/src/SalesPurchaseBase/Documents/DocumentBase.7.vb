@@ -507,9 +507,9 @@ WHERE {prefix}Document_ID IN ({String.Join(",", idsToCheck)})"
             ' periods. All other documents skip the period check, and their period query is
             ' emptied.
             If "Sales".Equals(prefix, StringComparison.InvariantCultureIgnoreCase) AndAlso Nortavex.Business.Constants.Sales.Groups.DebtorDocuments.IsMember(boi.ID) Then
-                postingPeriodPermissions = PostingPeriodPermissions.BookingOfRevenueBasedOnSourceDocument
+                postingPeriodPermissions = PostingPeriodPermissions.Debtors
             ElseIf Nortavex.Business.Constants.Purchase.Groups.CreditorDocuments.IsMember(boi.ID) Then
-                postingPeriodPermissions = PostingPeriodPermissions.BookingOfCostBasedOnSourceDocument
+                postingPeriodPermissions = PostingPeriodPermissions.Creditors
             Else
                 additionalScriptText = String.Empty
             End If
@@ -623,7 +623,7 @@ AND {Prefix}Document_Edit_Status_Dimension_ID <> " & DocumentEditStatus.ID.Close
             ' inside the same script, and only when such a report exists.
             If itemBoid = Nortavex.Business.Constants.Purchase.Objects.Invoice.Id Then
                 dbs.AddSelect("expensereport", "SELECT ExpenseReport_ID FROM terpExpensesReports WHERE ExpenseReport_Reimbursement_PurchaseDocument_ID = " & itemId)
-                dbs.AddIf(DBCondition.NotEmpty, "expensereport")
+                dbs.AddIf(DBCondition.NonEmpty, "expensereport")
                 Services.ExpenseReport.OnDeleteCreditorInvoice(dbs, "[{ResultSet.expensereport.ExpenseReport_ID}]")
                 dbs.AddEndIf()
             End If

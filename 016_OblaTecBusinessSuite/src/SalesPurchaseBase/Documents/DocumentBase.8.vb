@@ -151,7 +151,7 @@ Namespace SalesPurchaseBase.Documents
             Else
                 ' The process window is disposed automatically and kept open only when an error
                 ' occurred.
-                Dim settings As New BackgroundProcessSettings() With {.IsAutoDispose = True, .KeepOpenOptions = BackgroundProcessKeepOpenOptions.OnError}
+                Dim settings As New BackgroundProcessSettings() With {.IsAutoDispose = True, .KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed}
                 Await callingItem.ExecuteAsBackgroundProcessAsync(settings,
                     Async Function(backgroundProcess As IBackgroundProcess) As Task
                         ' The total comes from the ID range while the loop walks the unique-id

@@ -216,7 +216,7 @@ Namespace SalesPurchaseBase.Documents
 
                 ' ThrowException means any placeholder without a matching property aborts the
                 ' whole batch, not just this email.
-                placeholderService.Init(replacements, Thread.CurrentThread.CurrentUICulture, PlaceholderReplacementKeyNotFoundOption.ThrowException)
+                placeholderService.Init(replacements, Thread.CurrentThread.CurrentUICulture, PlaceholderReplacementKeyNotFoundOption.Error)
 
                 info.Body = placeholderService.ReplaceAsString(info.Body)
             End If

@@ -101,7 +101,7 @@ Public Class Product
         DeleteInfo.AddSelect("docid_" & ItemID, "SELECT PurchaseDocumentItem_PurchaseDocument_ID FROM terpPurchaseDocumentsItems WHERE PurchaseDocumentItem_ID=" & ItemID)
         ' The source-dependent updates run only inside this Exists block, so they are skipped when
         ' the line has no source.
-        DeleteInfo.AdditionalDBScript.AddIf(BW2Global.DBCondition.Exists, "sourceid_" & ItemID)
+        DeleteInfo.AdditionalDBScript.AddIf(BW2Global.DBCondition.NonEmpty, "sourceid_" & ItemID)
         ' The source line is reopened, and its document goes from Closed back to InProcess, each
         ' with a change event.
         DeleteInfo.AdditionalDBScript.AddSQL("UPDATE terpPurchaseDocumentsItems SET PurchaseDocumentItem_Completed=0 WHERE PurchaseDocumentItem_ID=[{ResultSet.sourceid_" & ItemID & ".Source_ID}]")

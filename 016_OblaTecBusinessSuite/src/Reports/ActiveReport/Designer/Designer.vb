@@ -286,7 +286,7 @@ Namespace Reports.ActiveReport.Designer
             ' Report menu bar
             m_TB_Report = DirectCast(Me.Application.Controls.CreateInstance("ToolBar", m_CtrlDesigner), BW2Browser.Controls.ToolBar)
 
-            m_TB_Report.BorderStyle = BW2Browser.Controls.ToolBarBorderStyle.FlatBorder
+            m_TB_Report.BorderStyle = BW2Browser.Controls.ToolBarBorderStyle.Frame
             m_TB_Report.Rect = New Rectangle(0, m_TB_Layout.Size.Height,
                                              m_CtrlDesigner.Size.Width, Me.Application.CurrentStyle.Metrics.BarHeight)
             m_TB_Report.Visible = True

@@ -110,7 +110,7 @@ Namespace Reports.HTML.Reports
                     If _W Is Nothing Then
                         _W = New Word.Application(ReportEngine.Portal)
                     End If
-                    _D = _W.AddDocument(m_FileName, AccessMethod.WinAPI)
+                    _D = _W.AddDocument(m_FileName, AccessMethod.Open)
                     _D.Print(Word.Document.PrintRange.wdPrintAllDocument, "", "", "")
                 Catch ex As Exception
                     ' Direct print errors are logged only; the user sees no message.

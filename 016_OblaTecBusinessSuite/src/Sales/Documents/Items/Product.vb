@@ -512,7 +512,7 @@ Namespace Sales.Documents.Items
                                  " WHERE SalesDocumentItem_ID=" & ItemID)
 
             'If SourceIDs have been found
-            DeleteInfo.AdditionalDBScript.AddIf(DBCondition.ResultSetFieldNotNull, "sourceid_" & ItemID)
+            DeleteInfo.AdditionalDBScript.AddIf(DBCondition.NonEmpty, "sourceid_" & ItemID)
             'ignore the completed flag of the source
             DeleteInfo.AdditionalDBScript.AddSQL("UPDATE terpSalesDocumentsItems SET SalesDocumentItem_Completed=0" &
                                  " WHERE SalesDocumentItem_ID=[{ResultSet.sourceid_" & ItemID & ".Source_ID}]")

@@ -86,15 +86,15 @@ Namespace Reports.ActiveReport.Reports.Financials
 
             Dim reportType = GetReportType()
             Dim accountBalanceReportHelper As AccountBalanceReportHelper = New AccountBalanceReportHelper(ReportEngine.Portal)
-            Dim SystemAccountReportType As AccountBalanceReportType = AccountBalanceReportType.Undefined
+            Dim SystemAccountReportType As AccountBalanceReportType = AccountBalanceReportType.None
             If CBool(ReportEngine.RuntimeProperties.Item("Runtime_WithSystemAccounts")) Then SystemAccountReportType = GetReportType()
             accountBalanceReportHelper.CalculateGroupedSaldo(TableDetail, SystemAccountReportType)
 
             Select Case reportType
-                Case AccountBalanceReportType.Assets
+                Case AccountBalanceReportType.BalanceSheet
                     TableDetail.Filters.Add(TableDetail.Columns.Column("Report_Type").Index, FilterOperator.Equal, 1)
                     TableDetail.Filters.Filter()
-                Case AccountBalanceReportType.Liabilities
+                Case AccountBalanceReportType.IncomeStatement
                     TableDetail.Filters.Add(TableDetail.Columns.Column("Report_Type").Index, FilterOperator.Equal, 2)
                     TableDetail.Filters.Filter()
             End Select
@@ -103,11 +103,11 @@ Namespace Reports.ActiveReport.Reports.Financials
         Protected Overridable Function GetReportType() As AccountBalanceReportType
             Select Case ReportEngine.ReportGUID
                 Case "94db43e7-779e-4428-9e14-b033bdd36f0d", "f4057ada-ed06-40d7-a5cd-ca3946ee7107", "b0152cc6-261f-449a-8ebc-6d3740199cb3", "9bffe5fd-c144-4e23-ba22-64dca40370da", "d4eec3a5-7ae2-433f-93be-d41886ea629b", "001eb0c8-d876-40c2-a2be-140d8438d24c"
-                    Return AccountBalanceReportType.Assets
+                    Return AccountBalanceReportType.BalanceSheet
                 Case "7d133d44-9f14-4533-afab-479cb889f197", "74b710a9-b090-4c87-93be-395c4ff12d8c", "0699fb98-0cd4-49d1-85c0-622438af4090", "01eefbf5-5a3b-418e-9e90-f3172c9625e1", "c7d308f2-0760-4522-b166-e6eba5fe692b"
-                    Return AccountBalanceReportType.Liabilities
+                    Return AccountBalanceReportType.IncomeStatement
                 Case Else
-                    Return AccountBalanceReportType.Undefined
+                    Return AccountBalanceReportType.None
             End Select
         End Function
     End Class

@@ -142,7 +142,7 @@ Namespace Reports.ActiveReport.Reports.Financials
             ' The Exists checks mean a column that is already present is reused, not added twice.
             If Not TableDetail.Columns.Exists("Runtime_SalesDocument_Haben") Then TableDetail.Columns.Add("Runtime_SalesDocument_Haben", BW2Global.DataTypeEnum.tDecimal)
             If Not TableDetail.Columns.Exists("Runtime_SalesDocument_Soll") Then TableDetail.Columns.Add("Runtime_SalesDocument_Soll", BW2Global.DataTypeEnum.tDecimal)
-            If Not TableDetail.Columns.Exists("Runtime_SalesDocument_AccountingSide") Then TableDetail.Columns.Add("Runtime_SalesDocument_AccountingSide", BW2Global.DataTypeEnum.[Short])
+            If Not TableDetail.Columns.Exists("Runtime_SalesDocument_AccountingSide") Then TableDetail.Columns.Add("Runtime_SalesDocument_AccountingSide", BW2Global.DataTypeEnum.tShort)
             If Not TableDetail.Columns.Exists("Runtime_SalesReminderCaption") Then TableDetail.Columns.Add("Runtime_SalesReminderCaption", BW2Global.DataTypeEnum.tString)
             For i As Integer = 0 To TableDetail.RowCount - 1
                 'Part of Requirement 7813

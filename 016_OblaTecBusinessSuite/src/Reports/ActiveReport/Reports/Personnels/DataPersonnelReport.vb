@@ -137,7 +137,7 @@ Public Class DataPersonnelReport
         TableDetail.SortIndexes.Clear()
         ' Added rows sit at the end of the table. Sorting the "yyyyMM" keys as strings puts every
         ' month in calendar order.
-        TableDetail.SortIndexes.Add("Service_Date_YearMonth", False, Tools.SortAsDataTypes.String)
+        TableDetail.SortIndexes.Add("Service_Date_YearMonth", False, Tools.SortAsDataTypes.asString)
         TableDetail.SortIndexes.Sort()
 
     End Sub

@@ -182,7 +182,7 @@ Public Class HolidayReport
         Me.TableDetail.SortIndexes.Clear()
         ' Years are sorted as strings, which matches numeric order only while all years have four
         ' digits.
-        Me.TableDetail.SortIndexes.Add("Service_Date_Year", False, Tools.SortAsDataTypes.String)
+        Me.TableDetail.SortIndexes.Add("Service_Date_Year", False, Tools.SortAsDataTypes.asString)
         Me.TableDetail.SortIndexes.Sort()
 
     End Sub

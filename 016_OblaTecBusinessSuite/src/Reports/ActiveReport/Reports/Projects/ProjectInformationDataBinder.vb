@@ -82,7 +82,7 @@ Namespace Reports.ActiveReport.Reports.Projects
 
 				' The filter limits the table to this task's activities. Finally clears it so the
 				' next task sees all rows again.
-				ActivitiesTable.Filters.Add(ActivitiesTable.Columns.Column("Activity_ProjectTask_ID").Index, FilterOperator.Equality, ProjectTaskID, False, False)
+				ActivitiesTable.Filters.Add(ActivitiesTable.Columns.Column("Activity_ProjectTask_ID").Index, FilterOperator.equal, ProjectTaskID, False, False)
 				ActivitiesTable.Filters.Filter()
 				If ActivitiesTable.RowCount <= 0 Then Return
 

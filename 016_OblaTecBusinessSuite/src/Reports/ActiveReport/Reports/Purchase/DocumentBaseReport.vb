@@ -189,7 +189,7 @@ Namespace Reports.ActiveReport.Reports.Purchase
         ' Document type short description, a space, then the document number. Only the first
         ' master row is filled.
         TableMaster.SetValue(0, "Runtime_TitleAndNumber",
-          String.Concat(ContainerFactory.GetItem(Of IBusinessItemTextService)(Nothing).GetText(docID, ItemCacheFormat.ShortDescription, ReportEngine.LanguageNumber), " ", TableMaster.GetValueAsString(0, "PurchaseDocument_Number")))
+          String.Concat(ContainerFactory.GetItem(Of IBusinessItemTextService)(Nothing).GetText(docID, ItemCacheFormat.Short, ReportEngine.LanguageNumber), " ", TableMaster.GetValueAsString(0, "PurchaseDocument_Number")))
       End If
     End Sub
 

@@ -119,7 +119,7 @@ Namespace Reports.ActiveReport.Reports.Sales
                 ' The long name of the document type, a space, then the number. For example,
                 ' "Invoice" and 1042 give "Invoice 1042".
                 TableMaster.SetValue(0, "Runtime_TitleAndNumber", Nortavex.ContainerFactory.GetItem(Of OblaTec.BW2Browser.IBusinessItemTextService)(Nothing) _
-                                                                                  .GetText(CInt(TableMaster.GetValue(0, "SalesDocument_BOID")), BW2Browser.ItemCacheFormat.LongName, m_RE.LanguageNumber) _
+                                                                                  .GetText(CInt(TableMaster.GetValue(0, "SalesDocument_BOID")), BW2Browser.ItemCacheFormat.Long, m_RE.LanguageNumber) _
                                                       & " " & TableMaster.GetValueAsString(0, "SalesDocument_Number"))
 
             End If
@@ -146,7 +146,7 @@ Namespace Reports.ActiveReport.Reports.Sales
                 Dim accountID As Int64 = CLng(TableMaster.GetValue(0, "SalesDocument_Account_ID"))
                 Dim accountContactID As Int64 = CLng(TableMaster.GetValue(0, "SalesDocument_AccountContact_ID"))
 
-                salutation = CType(Me.ReportEngine.BusinessItem, BusinessSuiteBase).GetLetterSalutation(accountID, accountContactID, False, Nortavex.Business.Common.SalutationType.Long, Me.ReportEngine.Portal.ConvertLanguageNumberToLanguageId(Me.ReportEngine.LanguageNumber))
+                salutation = CType(Me.ReportEngine.BusinessItem, BusinessSuiteBase).GetLetterSalutation(accountID, accountContactID, False, Nortavex.Business.Common.SalutationType.Letter, Me.ReportEngine.Portal.ConvertLanguageNumberToLanguageId(Me.ReportEngine.LanguageNumber))
             End If
             Return salutation
         End Function
