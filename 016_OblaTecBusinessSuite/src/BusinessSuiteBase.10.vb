@@ -337,7 +337,7 @@ Partial Public Class BusinessSuiteBase
             ' column names are spelled.
             Dim lhtValues As New Hashtable
             For lCount As Int32 = 0 To di.Table.Columns.Count - 1
-                lhtValues(di.Table.Columns(lCount).Name) = di.Table.GetValue(0, lCount)
+                lhtValues(di.Table.Columns.Column(lCount).Name) = di.Table.GetValue(0, lCount)
             Next
 
             If lhtValues.Count = 0 Then Return txt

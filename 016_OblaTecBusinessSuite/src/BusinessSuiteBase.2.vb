@@ -696,7 +696,7 @@ Partial Public Class BusinessSuiteBase
                 If sender.Name = "User_Code" AndAlso CStr(sender.Value) = "" Then
                     ' An empty User_Code becomes a new GUID string. If this assignment reaches
                     ' the handler again, the value is no longer empty, so it stops there.
-                    sender.Value = Guid.NewGuid.ToString
+                    sender.Value = System.Guid.NewGuid.ToString
                 End If
             End If
         End If

@@ -88,7 +88,7 @@ Public Class ExternalInputAction
         ' The activation time is local time now plus 60 seconds, expressed in ticks.
         Dim activationTime As Long = Date.Now.AddSeconds(ActivationInSeconds).Ticks
         ' A new GUID per call makes every generated link instance distinct.
-        Dim urlParameters = String.Format(template, UrlParameterInputActionInstanceGuid, HttpUtility.UrlEncode(Guid.NewGuid.ToString()), UrlParameterActivation, activationTime)
+        Dim urlParameters = String.Format(template, UrlParameterInputActionInstanceGuid, HttpUtility.UrlEncode(System.Guid.NewGuid.ToString()), UrlParameterActivation, activationTime)
 
         Dim urlState As String = Nothing
         Dim redirectUrl As String = Me.Properties.Item("ExternalInputAction_RedirectUrl").ValueAsString

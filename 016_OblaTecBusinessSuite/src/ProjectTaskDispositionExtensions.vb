@@ -34,7 +34,7 @@ Public Module ProjectTaskDispositionExtensions
             Exit Sub
         End If
 
-        Dim dateChanges As IEnumerable(Of TaskInfo) = taskDisposition.GetDateChanges()
+        Dim dateChanges As IEnumerable(Of Nortavex.Business.Projects.Disposition.TaskInfo) = taskDisposition.GetDateChanges()
 
         If dateChanges IsNot Nothing Then
             For Each changedTaskInfo In dateChanges

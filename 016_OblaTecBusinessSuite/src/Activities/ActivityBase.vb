@@ -212,7 +212,7 @@ Public Class ActivityBase
 #Region "Pictures storage"
 
     Public Shared Function LoadPictureAttachment(docId As Int64) As Dictionary(Of String, Byte())
-        Dim attachment As DocumentBase = Nothing
+        Dim attachment As Documents.DocumentBase = Nothing
         Dim attachmentStream As IO.MemoryStream = Nothing
         Try
             attachment = Portal.CurrentInstance.OpenItem(docId, BusinessItem.OpenStyle.OpenReadOnly)
@@ -229,7 +229,7 @@ Public Class ActivityBase
 
     Public Shared Function SavePictureAttachment(dbs As DBScript, pictures As Dictionary(Of String, Byte())) As String
         Dim picStream As System.IO.Stream = Nothing
-        Dim pic As DocumentBase = Nothing
+        Dim pic As Documents.DocumentBase = Nothing
         Try
             pic = dbs.Portal.CreateItem("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8", True)
             'Using serialization, we save a structure of more than one picture as document

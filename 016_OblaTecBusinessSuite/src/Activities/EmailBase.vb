@@ -2499,9 +2499,9 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
 
         Select Case mailType
             Case EmailBase.Type.Forward
-                StringFunctions.AddPrefix(newEmail.Properties("Activity_Subject"), CStr(Properties("Activity_Subject").Value), "FW")
+                Common.StringFunctions.AddPrefix(newEmail.Properties("Activity_Subject"), CStr(Properties("Activity_Subject").Value), "FW")
             Case EmailBase.Type.Reply, EmailBase.Type.ReplyAll
-                StringFunctions.AddPrefix(newEmail.Properties("Activity_Subject"), CStr(Properties("Activity_Subject").Value), "RE")
+                Common.StringFunctions.AddPrefix(newEmail.Properties("Activity_Subject"), CStr(Properties("Activity_Subject").Value), "RE")
         End Select
         ResetFrom(newEmail, GetMailHeaderTo())
         tsConnectivityMail.Verbose($"CreateNewMail from [{newEmail.Properties("Activity_From").Value}], senders [{newEmail.Properties("Activity_From").ListItems}]")
@@ -2618,7 +2618,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             Then _
                 newEmail.Properties("Activity_Activity_ID").Value = Properties("Activity_Activity_ID").Value
         newEmail.Properties("Activity_Private_Dimension_ID").Value = Properties("Activity_Private_Dimension_ID").Value
-        newEmail.Properties("Activity_TID").Value = StringFunctions.RemovePrefixes(Portal, CStr(Properties("Activity_TID").Value))
+        newEmail.Properties("Activity_TID").Value = Common.StringFunctions.RemovePrefixes(Portal, CStr(Properties("Activity_TID").Value))
         Return newEmail
     End Function
 

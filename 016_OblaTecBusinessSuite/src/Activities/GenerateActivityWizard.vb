@@ -75,7 +75,7 @@ Namespace Activities
                     args("ScheduledByUserID") = Portal.User.ID.ToString()
                     args("TargetsIDs") = String.Join(",", sourceIds)
                     args("TemplateSelectorIDs") = String.Join(",", selectedTemplateIdentifiers)
-                    AddJobToDBScript(dbs, "ActivityGenerate", Guid.NewGuid().ToString(), args)
+                    AddJobToDBScript(dbs, "ActivityGenerate", System.Guid.NewGuid().ToString(), args)
                     dbs.Execute()
                 End Using
 

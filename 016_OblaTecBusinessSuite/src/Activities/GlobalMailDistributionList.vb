@@ -57,7 +57,7 @@ Namespace Activities
         Protected Overrides Sub OnInitToolbarButtons(ByRef mi As MenuItem)
             ' Each group GUID must exist in the configuration, because grp is used without a
             ' check. Buttons appear as employees, account contacts, then accounts.
-            Dim grp as BusinessObjectGroupInfo = Portal.ConfigurationInfo.BusinessObjectGroupInfos(EmployeeGroupGUID)
+            Dim grp as OblaTec.BW2Browser.Infos.BusinessObjectGroupInfo = Portal.ConfigurationInfo.BusinessObjectGroupInfos(EmployeeGroupGUID)
             mi.Add("AddListEntry:" & EmployeeGroupGUID, grp.CurrentCaption, grp.PictureKey, grp.CurrentCaption)
 
             grp = Portal.ConfigurationInfo.BusinessObjectGroupInfos(AccountsContactsGroupGUID)

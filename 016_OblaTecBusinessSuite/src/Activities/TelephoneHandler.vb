@@ -86,11 +86,11 @@ Namespace Activities
 
             ' Any other setting value leaves the provider None. CallTo also needs a registered
             ' callto handler, and TAPI needs an opened line.
-            If Common.Registry.TelephoneHandler.ValueId = Common.Dimensions.TelephoneHandlerCallTo.Id Then
+            If Nortavex.Business.Constants.Common.Registry.TelephoneHandler.ValueId = Nortavex.Business.Constants.Common.Dimensions.TelephoneHandlerCallTo.Id Then
                 If HasCallToRegistered Then
                     m_Provider = PhoneProvider.CallTo
                 End If
-            ElseIf Common.Registry.TelephoneHandler.ValueId = Common.Dimensions.TelephoneHandlerTapi.Id Then
+            ElseIf Nortavex.Business.Constants.Common.Registry.TelephoneHandler.ValueId = Nortavex.Business.Constants.Common.Dimensions.TelephoneHandlerTapi.Id Then
                 Try
                     OpenTapiLine()
                     If myLine IsNot Nothing Then

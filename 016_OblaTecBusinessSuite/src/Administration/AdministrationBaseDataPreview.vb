@@ -13,7 +13,7 @@ Namespace Administration
             Dim ret As New Hashtable
             For i As Integer = 0 To tb.Columns.Count - 1
 
-                Dim col As OblaTec.BW2Browser.Tools.Column = tb.Columns(i)
+                Dim col As OblaTec.BW2Browser.Tools.Column = tb.Columns.Column(i)
 
                 If col.TranslateFormat <> "" AndAlso InStr(col.TranslateFormat, "Stream_Stream0_Category", CompareMethod.Text) > 0 Then
 

@@ -32,7 +32,7 @@ Public Class ExchangeConnector
 
     Private Sub UpdateAuthPages()
 
-        Dim authorize = Me.Properties.Item("ExternalConnectorExchange_AuthorizationMode").ValueAsInt32 = ExchangeAuthorizationMode.OAuth2Microsoft
+        Dim authorize = Me.Properties.Item("ExternalConnectorExchange_AuthorizationMode").ValueAsInt32 = ExchangeAuthorizationMode.OAuth2
         If Me.Host IsNot Nothing Then
             ' Hides the whole auth container, not single pages, because only one mode has
             ' settings.
@@ -57,7 +57,7 @@ Public Class ExchangeConnector
 
                 ' The default is filled in only when the field is empty, so a tenant-specific URL
                 ' already entered survives switching modes back and forth.
-                If sender.ValueAsInt32 = ExchangeAuthorizationMode.OAuth2Microsoft AndAlso String.IsNullOrEmpty(Properties.Item("ExternalConnectorExchange_AuthorityUrl").ValueAsString) Then
+                If sender.ValueAsInt32 = ExchangeAuthorizationMode.OAuth2 AndAlso String.IsNullOrEmpty(Properties.Item("ExternalConnectorExchange_AuthorityUrl").ValueAsString) Then
                     Me.Properties.Item("ExternalConnectorExchange_AuthorityUrl").Value = "https://login.microsoftonline.com/common"
 
                 End If

@@ -76,7 +76,7 @@ Namespace Administration
                 If Parent IsNot Nothing AndAlso Parent.Properties.Exists("ExternalConnectorExchange_AuthorizationMode") Then
                     AuthorizationMode = CType(Parent.Properties("ExternalConnectorExchange_AuthorizationMode").Value, ExchangeAuthorizationMode)
                 Else
-                    AuthorizationMode = ExchangeAuthorizationMode.ExchangeServer
+                    AuthorizationMode = ExchangeAuthorizationMode.Basic
                 End If
             End If
 
@@ -127,9 +127,9 @@ Namespace Administration
             ' it from the authorization result.
             Host.Page("AuthContainer", "OAuth2Page").Visible = AuthorizationMode = ExchangeAuthorizationMode.OAuth2
 
-            Host.Page("AuthContainer", "UsernamePage").Visible = AuthorizationMode = ExchangeAuthorizationMode.ExchangeServer
+            Host.Page("AuthContainer", "UsernamePage").Visible = AuthorizationMode = ExchangeAuthorizationMode.Basic
 
-            Properties("ExternalConnectorUser_Username").RequiresValue = AuthorizationMode = ExchangeAuthorizationMode.ExchangeServer
+            Properties("ExternalConnectorUser_Username").RequiresValue = AuthorizationMode = ExchangeAuthorizationMode.Basic
 
         End Sub
 
@@ -209,7 +209,7 @@ Namespace Administration
 
                             Dim paramValues As New List(Of Object)
                             For j As Integer = 0 To tb.Columns.Count - 1
-                                Dim colName As String = tb.Columns(j).Name
+                                Dim colName As String = tb.Columns.Column(j).Name
 
                                 ' Each key column adds "name = @n", with n counting from 1. " AND
                                 ' " goes only between conditions, e.g. "... WHERE

@@ -140,7 +140,7 @@ Namespace Administration
             Dim CaptionColIndexes As New Generic.List(Of Integer)
 
             For I As Integer = 0 To .Columns.Count - 1
-              Dim ColName As String = .Columns(I).Name
+              Dim ColName As String = .Columns.Column(I).Name
 
               If ColName.StartsWith("Caption_Caption", StringComparison.InvariantCultureIgnoreCase) OrElse
                  ColName.StartsWith("Description_Description", StringComparison.InvariantCultureIgnoreCase) Then

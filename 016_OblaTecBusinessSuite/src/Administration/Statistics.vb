@@ -63,7 +63,7 @@ Namespace Administration
       sSQL = sSQL & " GROUP BY cast(convert(nchar, ServerStatistic_Date,112) AS DATETIME)"
 
       s.SQLSelect = sSQL
-      s.ColorPallette = Colors.Type.FullSpectrumBright
+      s.ColorPallette = ChartRender.Colors.Type.Fat
       ' The day is labelled as day.month and sorted ascending by the real date value.
       s.AddColumnCategoryAxis("Date", "Date", "", "", "dd.MM", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
@@ -96,7 +96,7 @@ Namespace Administration
       sSQL = sSQL & " CASE WHEN Serverstatistic_Countertype = 2 THEN " & CDBStr(SendenType) & " ELSE " & CDBStr(ReceivedType) & " END "
 
       s.SQLSelect = sSQL
-      s.ColorPallette = Colors.Type.FullSpectrumBright
+      s.ColorPallette = ChartRender.Colors.Type.Fat
       s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Acsending)
       ' The value axis splits the data into one area per caption, so sent and received show as
       ' separate series.
@@ -131,7 +131,7 @@ Namespace Administration
       ' This CASE must match the one in the SELECT character for character.
       sSQL = sSQL & " CASE WHEN Serverstatistic_Countertype = 4 THEN " & CDBStr(SessionType) & " ELSE " & CDBStr(RequestType) & " END  "
       s.SQLSelect = sSQL
-      s.ColorPallette = Colors.Type.FullSpectrumBright
+      s.ColorPallette = ChartRender.Colors.Type.Fat
       s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Acsending)
       s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
@@ -159,7 +159,7 @@ Namespace Administration
       sSQL = sSQL & " GROUP BY CONVERT(nchar(10), ServerStatistic_Date,120), " & vbCrLf
       sSQL = sSQL & " CASE WHEN Serverstatistic_Countertype = 4 THEN " & CDBStr(SessionType) & " ELSE " & CDBStr(RequestType) & " END  "
       s.SQLSelect = sSQL
-      s.ColorPallette = Colors.Type.FullSpectrumBright
+      s.ColorPallette = ChartRender.Colors.Type.Fat
       s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Acsending)
       s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")

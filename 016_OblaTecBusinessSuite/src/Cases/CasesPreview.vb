@@ -214,7 +214,7 @@ Namespace Cases
       Dim html As String
 
       ' A new GUID folder per call keeps concurrent previews from sharing temp files.
-      Dim path As String = IO.Path.Combine(m_Portal.Application.DataPath, "Temp\\Edit\\" & Guid.NewGuid().ToString())
+      Dim path As String = IO.Path.Combine(m_Portal.Application.DataPath, "Temp\\Edit\\" & System.Guid.NewGuid().ToString())
       Using generator As New HtmlPreviewGenerator(path)
         If CBool(table.GetValue(0, "Case_RecycleBin")) Then
           generator.HeaderForeColor = Color.Red

@@ -41,7 +41,7 @@ Public Class CommentsPreview
         ' Only the grid's new-item command is handled here. The base handler still runs
         ' afterwards, with e.Handled already True.
         If sender.Name = "TGComments" AndAlso e.Name = "MenuItem.NewItem" Then
-            Dim cItem As BusinessItem = Me.CreateItem(Common.Objects.Comment.Guid, False)
+            Dim cItem As BusinessItem = Me.CreateItem(Nortavex.Business.Constants.Common.Objects.Comment.Guid, False)
             cItem.Properties("Comment_Item_ID").Value = Me.Properties("Runtime_Item_ID").ValueAsInt64
             cItem.ShowDialog()
             e.Handled = True

@@ -62,16 +62,16 @@ Namespace Common
             ' the baseline.
             If BOID = 0 Then
                 For i As Integer = 0 To table.Columns.Count - 1
-                    If Not Me.Properties.Exists(table.Columns(i).Name) Then
-                        Me.Properties.Add(table.Columns(i).Name, OblaTec.BW2Browser.BusinessObjects.BusinessProperties.GetPropertyDatatype(table.Columns(i).DataType), True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
+                    If Not Me.Properties.Exists(table.Columns.Column(i).Name) Then
+                        Me.Properties.Add(table.Columns.Column(i).Name, OblaTec.BW2Browser.BusinessObjects.BusinessProperties.GetPropertyDatatype(table.Columns.Column(i).DataType), True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
                     End If
 
-                    If table.Columns(i).DataType = OblaTec.BW2Global.DataTypeEnum.tString Then
-                        Me.Properties(table.Columns(i).Name).Value = Trim(table.GetValue(0, i))
+                    If table.Columns.Column(i).DataType = OblaTec.BW2Global.DataTypeEnum.tString Then
+                        Me.Properties(table.Columns.Column(i).Name).Value = Trim(table.GetValue(0, i))
                     Else
-                        Me.Properties(table.Columns(i).Name).Value = table.GetValue(0, i)
+                        Me.Properties(table.Columns.Column(i).Name).Value = table.GetValue(0, i)
                     End If
-                    Me.Properties(table.Columns(i).Name).OriginalValue = Me.Properties(table.Columns(i).Name).Value
+                    Me.Properties(table.Columns.Column(i).Name).OriginalValue = Me.Properties(table.Columns.Column(i).Name).Value
                 Next
 
                 Me.MarkAsUnchanged()
@@ -153,11 +153,11 @@ Namespace Common
             End If
 
             For i As Integer = 0 To m_table.Columns.Count - 1
-                If Me.Properties.Exists(m_table.Columns(i).Name) Then
-                    Dim v As Object = Me.Properties(m_table.Columns(i).Name).Value
+                If Me.Properties.Exists(m_table.Columns.Column(i).Name) Then
+                    Dim v As Object = Me.Properties(m_table.Columns.Column(i).Name).Value
                     ' Any column ending in _boid, in any case, is written with the definition's
                     ' ID, not the property value.
-                    If m_table.Columns(i).Name.EndsWith("_boid", StringComparison.InvariantCultureIgnoreCase) Then v = m_boi.ID
+                    If m_table.Columns.Column(i).Name.EndsWith("_boid", StringComparison.InvariantCultureIgnoreCase) Then v = m_boi.ID
                     m_table.SetValue(m_index, i, v)
                 End If
             Next

@@ -392,7 +392,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				para("UserID") = Portal.User.ID
 				para("Action") = "restore"
 
-				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", Guid.NewGuid.ToString(), para, 0L, "")
+				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", System.Guid.NewGuid.ToString(), para, 0L, "")
 				dbs.Execute()
 			End Using
 		End If
@@ -828,9 +828,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	Protected Overrides Sub OnPropertyValidate(sender As OblaTec.BW2Browser.BusinessObjects.BusinessProperty, ByRef NewValue As Object, ByRef cancel As Boolean)
 		If (sender.Name = "Document_Name" OrElse sender.Name = "Document_Type") Then
-			NewValue = StringFunctions.CleanFilename(CStr(NewValue))
+			NewValue = Common.StringFunctions.CleanFilename(CStr(NewValue))
 		ElseIf (sender.Name = "Document_Type") Then
-			NewValue = StringFunctions.CleanFilename(CStr(NewValue))
+			NewValue = Common.StringFunctions.CleanFilename(CStr(NewValue))
 
 		End If
 		MyBase.OnPropertyValidate(sender, NewValue, cancel)
@@ -901,7 +901,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			' hash row is updated using the resolved ID of the new document, and the temp file is
 			' removed whatever happens.
 			If m_filenameToAdd <> "" Then
-				Dim nguid As String = Guid.NewGuid.ToString()
+				Dim nguid As String = System.Guid.NewGuid.ToString()
 				Dim sourceFilename As String = m_filenameToAdd
 				Dim nguidFilename As String = GetLocalTempFileName(nguid)
 
@@ -1343,7 +1343,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Property
 	Public Overridable ReadOnly Property DisplayFilename As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.DisplayFilename
 		Get
-			Return If(StringFunctions.CleanFilename(Me.Name & Me.Extension), "")
+			Return If(Common.StringFunctions.CleanFilename(Me.Name & Me.Extension), "")
 		End Get
 	End Property
 	Public Overridable Function GetBytes() As Byte() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetBytes
@@ -1454,7 +1454,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Application.ProgressBarProvider.ProgressBarPercent = 80
 		End If
 
-		Dim nguid As String = Guid.NewGuid.ToString
+		Dim nguid As String = System.Guid.NewGuid.ToString
 
 		sourceFilename = filename
 		nguidFilename = GetLocalTempFileName(nguid)
@@ -1747,7 +1747,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Dim nguidFilename As String
 		Dim filename As String
 
-		Dim nguid As String = Guid.NewGuid.ToString
+		Dim nguid As String = System.Guid.NewGuid.ToString
 		filename = Me.GetLocalCheckoutFileName()
 		nguidFilename = Me.GetLocalTempFileName(nguid)
 
@@ -1912,7 +1912,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Dim nguidFilename As String
 		Dim sourceFilename As String
 
-		nguid = Guid.NewGuid.ToString
+		nguid = System.Guid.NewGuid.ToString
 		sourceFilename = filename
 		nguidFilename = Me.GetLocalTempFileName(nguid)
 

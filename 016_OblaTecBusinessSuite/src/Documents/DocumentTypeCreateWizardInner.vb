@@ -64,7 +64,7 @@ Namespace Documents
 
             ' Nothing when the defaults hold no team entry, which leaves the team empty. The
             ' property is read-only, so it is only set from these defaults or cleared.
-            Dim templateTeamSecuritySetting = templateSecuritySettings.SecuritySettings.FirstOrDefault(Function(x) x.TypeId = Dimensions.DocumentTeamSecuritySetting.Id)
+            Dim templateTeamSecuritySetting = templateSecuritySettings.SecuritySettings.FirstOrDefault(Function(x) x.TypeId = Nortavex.Business.Constants.DocumentManagement.Dimensions.DocumentTeamSecuritySetting.Id)
             With Properties.Add("Runtime_AssignedTo_Team_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                 .BrowseGUID = Organization.Groups.Teams.Guid
                 .ReadOnly = True
@@ -77,7 +77,7 @@ Namespace Documents
 
                 'Wenn Registry-Key gesetzt ist, soll die Sicherheit <öffentlich> nicht auswählbar sein
                 If Registry.ProhibitPublicSecurity.Value Then
-                    .UserValidationRuleSQL = "Dimension_ID <> " & Dimensions.DocumentSecurityPublic.Id
+                    .UserValidationRuleSQL = "Dimension_ID <> " & Nortavex.Business.Constants.DocumentManagement.Dimensions.DocumentSecurityPublic.Id
                 End If
                 .RequiresValue = True
             End With
@@ -177,7 +177,7 @@ Namespace Documents
                     End If
                 Case "Runtime_Private_Dimension_ID"
                     ' A team is only kept with custom security; any other level clears it.
-                    If sender.ValueAsInt64 <> Dimensions.DocumentSecurityCustom.Id Then
+                    If sender.ValueAsInt64 <> Nortavex.Business.Constants.DocumentManagement.Dimensions.DocumentSecurityCustom.Id Then
                         Properties("Runtime_AssignedTo_Team_ID").ManagedValue = Nothing
                     End If
 
@@ -413,8 +413,8 @@ Namespace Documents
                 parameters.SerialLetterConfig = templateDoc.Properties("Document_WordAutomationConfigurationXML").ValueAsString
                 parameters.SerialLetterStatusId = templateDoc.Properties("Document_SerialLetter_Status_Dimension_ID").ValueAsInt64
                 If m_dt.GetValueAsBoolean(0, "DocumentType_SerialLetter_AutoDetach") AndAlso
-                                    parameters.SerialLetterStatusId = Dimensions.ManualSerialLetterStatus.Id Then
-                    parameters.SerialLetterStatusId = Dimensions.ManualSerialLetterStatus.Id
+                                    parameters.SerialLetterStatusId = Nortavex.Business.Constants.DocumentManagement.Dimensions.ManualSerialLetterStatus.Id Then
+                    parameters.SerialLetterStatusId = Nortavex.Business.Constants.DocumentManagement.Dimensions.ManualSerialLetterStatus.Id
                 End If
             Catch ex As Exception
                 Portal.Trace.Log(ex)
@@ -484,7 +484,7 @@ Namespace Documents
                 securityItems.Add(New ItemSecuritySetting() With {
                     .ItemId = Portal.User.ID,
                     .ItemBOID = Portal.User.BOID,
-                    .TypeId = Dimensions.DocumentPersonnelSecuritySetting.Id,
+                    .TypeId = Nortavex.Business.Constants.DocumentManagement.Dimensions.DocumentPersonnelSecuritySetting.Id,
                     .CanDelete = True,
                     .CanWrite = True
                 })
@@ -527,12 +527,12 @@ Namespace Documents
 
             ' Custom security also gives the current user write and delete rights on the new
             ' document.
-            If CLng(Properties("Runtime_Private_Dimension_ID").Value) = Dimensions.DocumentSecurityCustom.Id Then
+            If CLng(Properties("Runtime_Private_Dimension_ID").Value) = Nortavex.Business.Constants.DocumentManagement.Dimensions.DocumentSecurityCustom.Id Then
                 Dim newSeti As BusinessItem = CreateItem(Objects.DocumentSecurityRelation.Guid, False)
                 newSeti.Properties("ItemSecuritySetting_Related_Item_ID").Value = New ResolveID(documentId)
                 newSeti.Properties("ItemSecuritySetting_Item_BOID").Value = Portal.User.BOID
                 newSeti.Properties("ItemSecuritySetting_Item_ID").Value = Portal.User.ID
-                newSeti.Properties("ItemSecuritySetting_Type_Dimension_ID").Value = Dimensions.DocumentPersonnelSecuritySetting.Id
+                newSeti.Properties("ItemSecuritySetting_Type_Dimension_ID").Value = Nortavex.Business.Constants.DocumentManagement.Dimensions.DocumentPersonnelSecuritySetting.Id
                 newSeti.Properties("ItemSecuritySetting_CanWrite").Value = True
                 newSeti.Properties("ItemSecuritySetting_CanDelete").Value = True
 
@@ -800,7 +800,7 @@ Namespace Documents
                     securityItems.Add(New ItemSecuritySetting() With {
                         .ItemId = Properties("Runtime_AssignedTo_Team_ID").ValueAsInt64,
                         .ItemBOID = Organization.Objects.Team.Id,
-                        .TypeId = Dimensions.DocumentTeamSecuritySetting.Id,
+                        .TypeId = Nortavex.Business.Constants.DocumentManagement.Dimensions.DocumentTeamSecuritySetting.Id,
                         .CanDelete = True,
                         .CanWrite = True})
                 End If

@@ -92,7 +92,7 @@ Public Class DocumentVersion
 
     Public Overridable ReadOnly Property DisplayFilename() As String
         Get
-            Return StringFunctions.CleanFilename(Me.Properties("DocumentVersion_DisplayFilename").Value)
+            Return Common.StringFunctions.CleanFilename(Me.Properties("DocumentVersion_DisplayFilename").Value)
         End Get
     End Property
 

@@ -195,7 +195,7 @@ Namespace Financials
                     strBBNumbers(0) = Format(CInt(strBBNumbers(0)), "00")
                     strBBNumbers(1) = Format(CInt(strBBNumbers(1)), "000000")
                     strAccountno = strBBNumbers(0) & strBBNumbers(1) & strBBNumbers(2)
-                    retVal = Common.Payments.CustomerCreditTransferInitiation.Helpers.CheckDigitHelper.GetModulo10(strAccountno.Substring(0, strAccountno.Length - 1)) = strAccountno.Substring(strAccountno.Length - 1, 1) 'Modulo 10 Prüfung
+                    retVal = Nortavex.Common.Payments.CustomerCreditTransferInitiation.Helpers.CheckDigitHelper.GetModulo10(strAccountno.Substring(0, strAccountno.Length - 1)) = strAccountno.Substring(strAccountno.Length - 1, 1) 'Modulo 10 Prüfung
                 End If
             End If
 

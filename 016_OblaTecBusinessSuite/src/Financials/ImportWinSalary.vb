@@ -353,7 +353,7 @@ WHERE CostUnit_Company_ID = {companyId} OR CostUnit_Company_ID IS NULL"
 			compoundDocHeader.Properties("FinancialDocument_Status_Dimension_ID").ManagedValue = Documents.FinancialDocumentBase.FinancialDocumentStatus.ID.Released
 			' introduce a dummy guid to prevent mapping
 			Dim docGuidBusProp = compoundDocHeader.Properties("FinancialDocument_ReleasedGuid")
-			docGuidBusProp.ManagedValue = Guid.NewGuid().ToString()
+			docGuidBusProp.ManagedValue = System.Guid.NewGuid().ToString()
 
 			' The header is queued before its items; it has no database ID until the script runs,
 			' so items point to its UniqueId through ResolveID.

@@ -613,7 +613,7 @@ Namespace KnowledgeDesktop
                                 If idMap.ContainsKey(orig_id) Then
                                     'repeated style
                                     Dim seed As Long = Long.MaxValue
-                                    If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
+                                    If t.Columns.Column("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
                                         seed = Integer.MaxValue
                                     End If
                                     seed += idMapCounter 'to minimize danger of conflict with other views
@@ -738,7 +738,7 @@ Namespace KnowledgeDesktop
                                 Next
 
                                 Dim new_id = Long.MaxValue
-                                If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
+                                If t.Columns.Column("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
                                     new_id = Integer.MaxValue
                                 End If
 
@@ -1392,7 +1392,7 @@ Namespace KnowledgeDesktop
 
                                 If Not t Is Nothing Then
                                     t.Filters.Clear()
-                                    t.Filters.Add(t.Columns("View_Parent_View_ID").Index, FilterOperator.Equal, ev.ID)
+                                    t.Filters.Add(t.Columns.Column("View_Parent_View_ID").Index, FilterOperator.Equal, ev.ID)
                                     t.Filters.Filter()
 
                                     t.SortIndexes.Add("View_Order")

@@ -620,7 +620,7 @@ Namespace Personnels
             Dim ParametersFields As New Specialized.NameValueCollection
             ParametersFields.Item("User_Code") = CStr(Properties("User_Code").Value)
             ' This only queues a job, which is why the message says the export is scheduled.
-            JobEngine.JobEngine.AddJobToDBScript(dbs, "ExportAllEmails", Guid.NewGuid.ToString, ParametersFields)
+            JobEngine.JobEngine.AddJobToDBScript(dbs, "ExportAllEmails", System.Guid.NewGuid.ToString, ParametersFields)
             dbs.Execute()
 
             MsgBox("Export has been scheduled.", "Prime")

@@ -220,7 +220,7 @@ Public Class ProductBase
                         BusinessSuite.Attributes.AttributeManager.CleanAttributeValues(CRD.Table)
                     End If
                     BusinessSuite.Attributes.AttributeManager.TranslateAttributeValues(CRD.Table, Portal)
-                    Dim sortColumnIndex As Integer = CRD.Table.Columns("ItemAttribute_SortOrder").Index
+                    Dim sortColumnIndex As Integer = CRD.Table.Columns.Column("ItemAttribute_SortOrder").Index
                     ' The sort index is added only once, so repeated refreshes do not stack
                     ' duplicate sort keys.
                     If Not CRD.Table.SortIndexes.Exists(sortColumnIndex) Then
@@ -1249,10 +1249,10 @@ UNION
         Dim FieldName As String = ""
         ' Translated columns show a display value, so the attribute is looked up through the
         ' column they were translated from.
-        If TG.InnerTable.Columns(CEA.ColumnIndex).IsTranslated Then
-            FieldName = TG.InnerTable.Columns(TG.InnerTable.Columns(CEA.ColumnIndex).TranslatedFrom).Name
+        If TG.InnerTable.Columns.Column(CEA.ColumnIndex).IsTranslated Then
+            FieldName = TG.InnerTable.Columns.Column(TG.InnerTable.Columns.Column(CEA.ColumnIndex).TranslatedFrom).Name
         Else
-            FieldName = TG.InnerTable.Columns(CEA.ColumnIndex).Name
+            FieldName = TG.InnerTable.Columns.Column(CEA.ColumnIndex).Name
         End If
 
         Dim relatedItem As Long = CType(TG.InnerTable.GetValue(CEA.RowIndex, ColumnName), Long)
@@ -1283,7 +1283,7 @@ UNION
         If ColName.Length > s.Length Then
             Dim tab As Table = TG.InnerTable
             Dim v As Object = CEA.EditProperty.Value
-            Dim col As BW2Browser.Tools.Column = tab.Columns(CEA.ColumnIndex)
+            Dim col As BW2Browser.Tools.Column = tab.Columns.Column(CEA.ColumnIndex)
             ColName = ColName.Substring(s.Length)
 
             For Each i In Attribs.Keys
@@ -1477,7 +1477,7 @@ WHERE
         Try
             Dim tg As Controls.TreeGrid = Host.Control(TGName)
             For i1 As Integer = 0 To tg.InnerTable.Columns.Count - 1
-                Dim col As BW2Browser.Tools.Column = tg.InnerTable.Columns(i1)
+                Dim col As BW2Browser.Tools.Column = tg.InnerTable.Columns.Column(i1)
                 ' Both ID and BOID columns are searched for the item ID.
                 If col.DataType = BW2Global.DataTypeEnum.tLong OrElse col.DataType = BW2Global.DataTypeEnum.tLong Then
                     If tg.InnerTable.GetRowIndex(ItemID, col.Name) >= 0 Then

@@ -475,7 +475,7 @@ Public Class CalendarView
                     ' Only the target's columns are copied, by name, so sourceTable must contain
                     ' each of them. Extra source columns are dropped.
                     For iCol As Integer = 0 To targetTable.Columns.Count - 1
-                        Dim sColumnName As String = targetTable.Columns(iCol).Name
+                        Dim sColumnName As String = targetTable.Columns.Column(iCol).Name
                         targetTable.SetValue(targetTable.RowCount - 1, sColumnName, sourceTable.GetValue(iRow, sColumnName))
                     Next
                 Next
@@ -1189,10 +1189,10 @@ Public Class CalendarView
         Private Sub InitColumnNames(tAppointments As Table, tRecurrences As Table)
             Me.ColumnNames = New HashSet(Of String)()
             For i As Integer = 0 To tAppointments.Columns.Count - 1
-                Me.ColumnNames.Add(tAppointments.Columns(i).Name.ToLower(CultureInfo.InvariantCulture))
+                Me.ColumnNames.Add(tAppointments.Columns.Column(i).Name.ToLower(CultureInfo.InvariantCulture))
             Next
             For i As Integer = 0 To tRecurrences.Columns.Count - 1
-                Me.ColumnNames.Add(tRecurrences.Columns(i).Name.ToLower(CultureInfo.InvariantCulture))
+                Me.ColumnNames.Add(tRecurrences.Columns.Column(i).Name.ToLower(CultureInfo.InvariantCulture))
             Next
         End Sub
 

@@ -554,7 +554,7 @@ Public Class CalendarServicesView
 
 			For i As Integer = 0 To tServices.Columns.Count - 1
 				' Lowercased with the invariant culture, so lookups need lowercase names.
-				ColumnNames.Add(tServices.Columns(i).Name.ToLower(Globalization.CultureInfo.InvariantCulture))
+				ColumnNames.Add(tServices.Columns.Column(i).Name.ToLower(Globalization.CultureInfo.InvariantCulture))
 			Next
 		End Sub
 

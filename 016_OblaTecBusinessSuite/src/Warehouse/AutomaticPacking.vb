@@ -339,7 +339,7 @@ Namespace Warehouse
             ' the shared instance is already delivered, so the second line fails here. After a
             ' split, the original stays available and can still be used.
             If CType(biWarehouseItem.Properties("WarehousePlaceItem_Status_Dimension_ID").Value, Long) <>
-                          Dimensions.WarehouseItemStatusAvailable.Id Then
+                          Nortavex.Business.Constants.Warehouse.Dimensions.WarehouseItemStatusAvailable.Id Then
                 Throw New BW2CancelledException("WarehouseBookingConflict", Nothing)
             End If
 
@@ -359,7 +359,7 @@ Namespace Warehouse
                    biWarehouseItem.Properties("WarehousePlaceItem_Quantity").ValueAsDecimal = warehouseItem.Quantity Then
                 ' We modify the status of the warehouse items
 
-                biWarehouseItem.Properties("WarehousePlaceItem_Status_Dimension_ID").ManagedValue = Dimensions.WarehouseItemStatusDelivered.Id
+                biWarehouseItem.Properties("WarehousePlaceItem_Status_Dimension_ID").ManagedValue = Nortavex.Business.Constants.Warehouse.Dimensions.WarehouseItemStatusDelivered.Id
                 ' Whole warehouse item is taken when the proposal uses all of its available
                 ' quantity or all of its quantity.
                 biWarehouseItem.Properties("WarehousePlaceItem_DateOut").ManagedValue = documentItemDateOut
@@ -374,7 +374,7 @@ Namespace Warehouse
                 Dim biWarehouseItemSplit = biWarehouseItem.CreateSplitItem(warehouseItem.Quantity)
 
                 ' We modify the status of the warehouse items
-                biWarehouseItemSplit.Properties("WarehousePlaceItem_Status_Dimension_ID").ManagedValue = Dimensions.WarehouseItemStatusDelivered.Id
+                biWarehouseItemSplit.Properties("WarehousePlaceItem_Status_Dimension_ID").ManagedValue = Nortavex.Business.Constants.Warehouse.Dimensions.WarehouseItemStatusDelivered.Id
                 biWarehouseItemSplit.Properties("WarehousePlaceItem_DateOut").ManagedValue = documentItemDateOut
                 biWarehouseItemSplit.Properties(itemToPack.WarehouseItemReferenceColumnName).ManagedValue = itemToPack.Id
 
@@ -415,9 +415,9 @@ Namespace Warehouse
 
                 Dim statusId As Long = CType(deliveredItems.GetValue(rw, "WarehousePlaceItem_Status_Dimension_ID"), Long)
                 ' Only items still marked delivered can be released back to available.
-                If statusId <> Dimensions.WarehouseItemStatusDelivered.Id Then
+                If statusId <> Nortavex.Business.Constants.Warehouse.Dimensions.WarehouseItemStatusDelivered.Id Then
                     Throw New InvalidOperationException(String.Format("Warehouse item reserved by packing document item {0} has a wrong status. Expected {1}, actual {2}", itemToPack.Id,
-                                                                  BW2Browser.Portal.CurrentInstance.Cache.GetItemTextMedium(Dimensions.WarehouseItemStatusDelivered.Id),
+                                                                  BW2Browser.Portal.CurrentInstance.Cache.GetItemTextMedium(Nortavex.Business.Constants.Warehouse.Dimensions.WarehouseItemStatusDelivered.Id),
                                                                   BW2Browser.Portal.CurrentInstance.Cache.GetItemTextMedium(statusId)))
                 End If
 
@@ -434,7 +434,7 @@ Namespace Warehouse
                 Dim warehouseItem = CType(dbs.Portal.OpenItem(warehouseItemId, Objects.WarehouseItem.Id, BusinessItem.OpenStyle.OpenForWrite), WarehouseItem)
 
                 Try
-                    warehouseItem.Properties("WarehousePlaceItem_Status_Dimension_ID").ManagedValue = Dimensions.WarehouseItemStatusAvailable.Id
+                    warehouseItem.Properties("WarehousePlaceItem_Status_Dimension_ID").ManagedValue = Nortavex.Business.Constants.Warehouse.Dimensions.WarehouseItemStatusAvailable.Id
                     warehouseItem.Properties("WarehousePlaceItem_DateOut").ManagedValue = Nothing
                     warehouseItem.Properties(itemToPack.WarehouseItemReferenceColumnName).ManagedValue = Nothing
 

@@ -766,7 +766,7 @@ Namespace Catalogs.Export
 				Return idx
 			End If
 
-			m_tbStructure.Filters.Add(m_tbStructure.Columns("CatalogStructure_Parent_CatalogStructure_ID").Index, FilterOperator.Equal, ID, False, False)
+			m_tbStructure.Filters.Add(m_tbStructure.Columns.Column("CatalogStructure_Parent_CatalogStructure_ID").Index, FilterOperator.Equal, ID, False, False)
 			m_tbStructure.Filters.Filter()
 
 			idx = New Long(m_tbStructure.RowCount - 1) {}
@@ -977,7 +977,7 @@ Namespace Catalogs.Export
 				Else
 					itemtext = m_Engine.BusinessItem.Portal.Cache.GetItemText(ID, TranslationFormat)
 				End If
-				itemtext = StringFunctions.CleanText(itemtext)
+				itemtext = OblaTec.BW2Browser.Tools.StringFunctions.CleanText(itemtext)
 
 				itemtext = ValidateFileNamePart(itemtext)
 				If itemtext <> "" Then

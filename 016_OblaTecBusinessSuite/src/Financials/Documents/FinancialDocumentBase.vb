@@ -334,7 +334,7 @@ Namespace Financials.Documents
             ' Now do the deleting
             Dim doc As Table = DeleteInfo.Portal.GetTableNoCacheUpdate(String.Format("SELECT FinancialDocument_Status_Dimension_ID, FinancialDocument_Source_FinancialDocument_ID FROM terpFinancialDocuments WHERE FinancialDocument_ID = {0}", ItemID))
             ' The query expects the document row to exist; row 0 is read directly.
-            deleted = doc.GetValueAsInt64(0, "FinancialDocument_Status_Dimension_ID") = Constants.Finance.Dimensions.FinancialDocumentStatusDeleted.Id
+            deleted = doc.GetValueAsInt64(0, "FinancialDocument_Status_Dimension_ID") = Nortavex.Business.Constants.Finance.Dimensions.FinancialDocumentStatusDeleted.Id
             ' A document with a source document is an edit copy. It is not marked as deleted in
             ' the recycle bin, but the related-item cleanup below still runs for it.
             cancelled = doc.GetValueAsInt64(0, "FinancialDocument_Source_FinancialDocument_ID") <> 0
@@ -383,7 +383,7 @@ Namespace Financials.Documents
             deleteInfo.DeleteLater(itemId, itemBoid)
             Dim strSQL As String = $"
 UPDATE terpFinancialDocuments
-SET FinancialDocument_Status_Dimension_ID = {Constants.Finance.Dimensions.FinancialDocumentStatusDeleted.Id},
+SET FinancialDocument_Status_Dimension_ID = {Nortavex.Business.Constants.Finance.Dimensions.FinancialDocumentStatusDeleted.Id},
 FinancialDocument_DeleteReason = {CDBStr(reason)},
 FinancialDocument_DateDelete = {BusinessProperty.GetTimeStamp(Date.Today, DateFormat.ShortDate)},
 FinancialDocument_Delete_User_ID = {deleteInfo.Portal.User.ID}
@@ -433,7 +433,7 @@ WHERE FinancialDocument_ID = {itemId}
                 Return False
             End If
 
-            If Not Properties("FinancialDocument_FinancialTransfer_ID").IsEmpty AndAlso CBool(Constants.Finance.Registry.TransferredDocumentsReadOnly.Value) Then
+            If Not Properties("FinancialDocument_FinancialTransfer_ID").IsEmpty AndAlso CBool(Nortavex.Business.Constants.Finance.Registry.TransferredDocumentsReadOnly.Value) Then
                 Return False
             End If
 
@@ -502,7 +502,7 @@ WHERE FinancialDocument_ID = {itemId}
             ' IsCopyAndEdit False makes the result an edit copy that keeps the number and points
             ' to this document.
             result = CType(Me.CopyItem({"", "", "", ""},
-                                 {Constants.Finance.Objects.AccountingEntry.Guid, Constants.Finance.Objects.AccountingEntryVat.Guid, Constants.Finance.Objects.AccountingEntryRateDifference.Guid, Constants.Finance.Objects.AccountingEntryVatNotReclaimable.Guid},
+                                 {Nortavex.Business.Constants.Finance.Objects.AccountingEntry.Guid, Nortavex.Business.Constants.Finance.Objects.AccountingEntryVat.Guid, Nortavex.Business.Constants.Finance.Objects.AccountingEntryRateDifference.Guid, Nortavex.Business.Constants.Finance.Objects.AccountingEntryVatNotReclaimable.Guid},
                                  {"FinancialDocumentItem_FinancialDocument_ID=[{Parent.Item_ID}]", "FinancialDocumentItem_FinancialDocument_ID=[{Parent.Item_ID}]", "FinancialDocumentItem_FinancialDocument_ID=[{Parent.Item_ID}]", "FinancialDocumentItem_FinancialDocument_ID=[{Parent.Item_ID}]"},
                                  False), FinancialDocumentBase)
             Return result
@@ -576,11 +576,11 @@ WHERE FinancialDocument_ID = {itemId}
                             ' Rounding corrections are removed here but never copied into an edit
                             ' copy; CreateRoundingEntries rebuilds them for the copy before its
                             ' entries are moved over.
-                            releaseScript.AddDeleteItemsUnchecked(where, Constants.Finance.Objects.AccountingEntry.Id)
-                            releaseScript.AddDeleteItemsUnchecked(where, Constants.Finance.Objects.AccountingEntryVat.Id)
-                            releaseScript.AddDeleteItemsUnchecked(where, Constants.Finance.Objects.AccountingEntryRoundingCorrection.Id)
-                            releaseScript.AddDeleteItemsUnchecked(where, Constants.Finance.Objects.AccountingEntryRateDifference.Id)
-                            releaseScript.AddDeleteItemsUnchecked(where, Constants.Finance.Objects.AccountingEntryVatNotReclaimable.Id)
+                            releaseScript.AddDeleteItemsUnchecked(where, Nortavex.Business.Constants.Finance.Objects.AccountingEntry.Id)
+                            releaseScript.AddDeleteItemsUnchecked(where, Nortavex.Business.Constants.Finance.Objects.AccountingEntryVat.Id)
+                            releaseScript.AddDeleteItemsUnchecked(where, Nortavex.Business.Constants.Finance.Objects.AccountingEntryRoundingCorrection.Id)
+                            releaseScript.AddDeleteItemsUnchecked(where, Nortavex.Business.Constants.Finance.Objects.AccountingEntryRateDifference.Id)
+                            releaseScript.AddDeleteItemsUnchecked(where, Nortavex.Business.Constants.Finance.Objects.AccountingEntryVatNotReclaimable.Id)
 
                             'added from Editcopy of saved items to Originaldocuments
                             If Not CreateRoundingEntries(GetCompanyCurrency, releaseScript, ID, "", 0, 0, 0, 0, Date.MinValue) Then Return
@@ -808,7 +808,7 @@ WHERE FinancialDocument_ID = {itemId}
         <CallableAction(CallableActionMode.None)>
         Public Sub CopyAndEdit()
             Dim InProcessItem As BusinessItem = CopyItem({"", "", "", ""},
-                                 {Constants.Finance.Objects.AccountingEntry.Guid, Constants.Finance.Objects.AccountingEntryVat.Guid, Constants.Finance.Objects.AccountingEntryRateDifference.Guid, Constants.Finance.Objects.AccountingEntryVatNotReclaimable.Guid},
+                                 {Nortavex.Business.Constants.Finance.Objects.AccountingEntry.Guid, Nortavex.Business.Constants.Finance.Objects.AccountingEntryVat.Guid, Nortavex.Business.Constants.Finance.Objects.AccountingEntryRateDifference.Guid, Nortavex.Business.Constants.Finance.Objects.AccountingEntryVatNotReclaimable.Guid},
                                  {"FinancialDocumentItem_FinancialDocument_ID=[{Parent.Item_ID}]", "FinancialDocumentItem_FinancialDocument_ID=[{Parent.Item_ID}]", "FinancialDocumentItem_FinancialDocument_ID=[{Parent.Item_ID}]", "FinancialDocumentItem_FinancialDocument_ID=[{Parent.Item_ID}]"},
                                  True)
             If InProcessItem IsNot Nothing Then InProcessItem.Show()

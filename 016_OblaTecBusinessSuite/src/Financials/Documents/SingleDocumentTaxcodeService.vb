@@ -36,10 +36,10 @@ Public Class SingleDocumentTaxcodeService
         End If
         ' With only one account given, tax is allowed on that account's side with no tax code.
         If debitFinancialAccountId = 0 Then
-            Return SingleDocumentTax.GetTax(0, Dimensions.AccountingSideCredit.Id)
+            Return SingleDocumentTax.GetTax(0, Nortavex.Business.Constants.Finance.Dimensions.AccountingSideCredit.Id)
         End If
         If creditFinancialAccountId = 0 Then
-            Return SingleDocumentTax.GetTax(0, Dimensions.AccountingSideDebit.Id)
+            Return SingleDocumentTax.GetTax(0, Nortavex.Business.Constants.Finance.Dimensions.AccountingSideDebit.Id)
         End If
 
         Dim sql = String.Format("SELECT FinancialAccount_ID, FinancialAccount_Type_Dimension_ID, FinancialAccount_Default_Taxcode_ID
@@ -54,7 +54,7 @@ WHERE FinancialAccount_ID IN ({0}, {1})", creditFinancialAccountId, debitFinanci
                     .Id = CType(r("FinancialAccount_ID"), Long),
                     .DefaultTaxcodeId = CType(r("FinancialAccount_Default_Taxcode_ID"), Long),
                     .TypeId = typeId,
-                    .AllowsTax = typeId = Dimensions.FinancialAccountTypeRevenue.Id OrElse typeId = Dimensions.FinancialAccountTypeExpense.Id OrElse CBool(r("FinancialAccount_TaxPosting"))
+                    .AllowsTax = typeId = Nortavex.Business.Constants.Finance.Dimensions.FinancialAccountTypeRevenue.Id OrElse typeId = Nortavex.Business.Constants.Finance.Dimensions.FinancialAccountTypeExpense.Id OrElse CBool(r("FinancialAccount_TaxPosting"))
                     }
             End Function).ToList()
         ' Single throws if an account id has no row. The same id on both sides still works,
@@ -71,10 +71,10 @@ WHERE FinancialAccount_ID IN ({0}, {1})", creditFinancialAccountId, debitFinanci
         ' The debit account's default tax code wins over the credit account's, even when only the
         ' credit account allows tax.
         If debitAccount.DefaultTaxcodeId <> 0 Then
-            Return SingleDocumentTax.GetTax(debitAccount.DefaultTaxcodeId, Dimensions.AccountingSideDebit.Id)
+            Return SingleDocumentTax.GetTax(debitAccount.DefaultTaxcodeId, Nortavex.Business.Constants.Finance.Dimensions.AccountingSideDebit.Id)
         End If
         If creditAccount.DefaultTaxcodeId <> 0 Then
-            Return SingleDocumentTax.GetTax(creditAccount.DefaultTaxcodeId, Dimensions.AccountingSideCredit.Id)
+            Return SingleDocumentTax.GetTax(creditAccount.DefaultTaxcodeId, Nortavex.Business.Constants.Finance.Dimensions.AccountingSideCredit.Id)
         End If
 
         Return SingleDocumentTax.GetTax(0, GetTaxcodeAccountingSide(creditAccount, debitAccount))
@@ -83,10 +83,10 @@ WHERE FinancialAccount_ID IN ({0}, {1})", creditFinancialAccountId, debitFinanci
         Dim debitPriority As Integer = GetPriority(debitFinancialAccount)
         Dim creditPriority As Integer = GetPriority(creditFinancialAccount)
         If creditPriority > debitPriority Then
-            Return Dimensions.AccountingSideCredit.Id
+            Return Nortavex.Business.Constants.Finance.Dimensions.AccountingSideCredit.Id
         End If
         If creditPriority < debitPriority Then
-            Return Dimensions.AccountingSideDebit.Id
+            Return Nortavex.Business.Constants.Finance.Dimensions.AccountingSideDebit.Id
         End If
         ' Equal scores, such as two assets, leave the side as 0, meaning no side is chosen.
         Return 0
@@ -99,7 +99,7 @@ WHERE FinancialAccount_ID IN ({0}, {1})", creditFinancialAccountId, debitFinanci
         If financialAccount.AllowsTax Then
             Return 2
         End If
-        If financialAccount.TypeId = Dimensions.FinancialAccountTypeAsset.Id Then
+        If financialAccount.TypeId = Nortavex.Business.Constants.Finance.Dimensions.FinancialAccountTypeAsset.Id Then
             Return 1
         End If
         Return 0

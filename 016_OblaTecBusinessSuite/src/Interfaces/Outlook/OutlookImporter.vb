@@ -209,7 +209,7 @@ Namespace Interfaces.Outlook
 
                                         If countAtt > 0 Then
                                             For iatt As Int32 = 1 To current.Attachments.Count
-                                                Dim TempPath As String = Portal.TempPath & Guid.NewGuid.ToString & "\"
+                                                Dim TempPath As String = Portal.TempPath & System.Guid.NewGuid.ToString & "\"
                                                 Directory.CreateDirectory(TempPath)
                                                 Dim ffNameTemp As String = TempPath & current.Attachments.Item(iatt).FileName
                                                 current.Attachments.Item(iatt).SaveAsFile(ffNameTemp)
@@ -416,7 +416,7 @@ Namespace Interfaces.Outlook
                                             End If
 
                                             If foundImageAtt Then
-                                                Dim TempPath As String = Me.Application.StartupPath & "\" & Guid.NewGuid.ToString & "\"
+                                                Dim TempPath As String = Me.Application.StartupPath & "\" & System.Guid.NewGuid.ToString & "\"
                                                 Directory.CreateDirectory(TempPath)
                                                 Dim ffNameTemp As String = TempPath & current.Attachments.Item(iatt).FileName
                                                 Try
@@ -446,7 +446,7 @@ se:
                                         If countAtt > 0 Then
                                             For iatt As Int32 = 1 To current.Attachments.Count
                                                 If Not (b_isAtt(iatt)) Then
-                                                    Dim TempPath As String = Portal.TempPath & Guid.NewGuid.ToString & "\"
+                                                    Dim TempPath As String = Portal.TempPath & System.Guid.NewGuid.ToString & "\"
                                                     Directory.CreateDirectory(TempPath)
                                                     Dim ffNameTemp As String = TempPath & current.Attachments.Item(iatt).FileName
                                                     current.Attachments.Item(iatt).SaveAsFile(ffNameTemp)

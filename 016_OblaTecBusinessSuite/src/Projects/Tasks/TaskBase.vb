@@ -157,10 +157,10 @@ Public Class TaskBase
 	Protected Sub CreateParentProjectProperties(t As Table)
 		If Not t Is Nothing AndAlso t.RowCount > 0 Then
 			For i As Integer = 0 To t.Columns.Count - 1
-				Dim Field As String = t.Columns(i).Name
+				Dim Field As String = t.Columns.Column(i).Name
 
 				If Not Properties.Exists(Field) Then
-					Properties.Add(Field, BusinessProperties.GetPropertyDatatype(t.Columns(i).DataType), True, PropertyInfo.ContentType.ctNormal, 0)
+					Properties.Add(Field, BusinessProperties.GetPropertyDatatype(t.Columns.Column(i).DataType), True, PropertyInfo.ContentType.ctNormal, 0)
 				End If
 
 				Properties(Field).ManagedValue = t.GetValue(0, i)

@@ -909,7 +909,7 @@ Namespace Purchase.Documents
             ' store the whole code. Other types ignore it.
             If IsPaymentSlip Then
                 Properties("PaymentSlip_AccountPaymentDetail_ReferenceNumber").Value =
-                Common.Payments.CustomerCreditTransferInitiation.Helpers.IsrFormatHelper.GetIsrReferenceNumber(codeLine)
+                Nortavex.Common.Payments.CustomerCreditTransferInitiation.Helpers.IsrFormatHelper.GetIsrReferenceNumber(codeLine)
             ElseIf IsQR Then
                 Properties("QR_AccountPaymentDetail_ReferenceNumber").Value = codeLine
             ElseIf IsIbanPayment Then

@@ -791,8 +791,8 @@ Namespace SalesPurchaseBase.Documents
         Protected Sub SaveCurrentState()
             Dim tg As TreeGrid = Host.Control("TG" & Prefix & "DocumentItems")
             For ixCol As Integer = 0 To tg.InnerTable.Columns.Count - 1
-                If Properties.Exists("RuntimeEdit_" & tg.InnerTable.Columns(ixCol).Name) Then
-                    Dim sFieldName As String = tg.InnerTable.Columns(ixCol).Name
+                If Properties.Exists("RuntimeEdit_" & tg.InnerTable.Columns.Column(ixCol).Name) Then
+                    Dim sFieldName As String = tg.InnerTable.Columns.Column(ixCol).Name
                     For ixRow As Integer = 0 To tg.InnerTable.RowCount - 1
                         Dim nID As Long = tg.InnerTable.GetValue(ixRow, tg.IDColumn)
                         If Not m_htModifiedData.ContainsKey(nID & "." & sFieldName) Then

@@ -68,7 +68,7 @@ Namespace SalesPurchaseBase.Documents
 
         Protected Overridable Function GetMailSubject(biDoc As DocumentBase) As String
             ' Any prefix other than "Sales" uses the purchase template.
-            Dim template = If(biDoc.Prefix = "Sales", m_Portal.GetUserRegistryEntryValue(Constants.Sales.Registry.SalesDocumentEmailSubjectTemplateString.Value, m_Portal.User.ID), m_Portal.GetUserRegistryEntryValue(Constants.Purchase.Registry.PurchaseDocumentEmailSubjectTemplateString.Value, m_Portal.User.ID))
+            Dim template = If(biDoc.Prefix = "Sales", m_Portal.GetUserRegistryEntryValue(Nortavex.Business.Constants.Sales.Registry.SalesDocumentEmailSubjectTemplateString.Value, m_Portal.User.ID), m_Portal.GetUserRegistryEntryValue(Nortavex.Business.Constants.Purchase.Registry.PurchaseDocumentEmailSubjectTemplateString.Value, m_Portal.User.ID))
             If String.IsNullOrEmpty(template) Then
                 Return GetBusinessObjectCaption(biDoc) & " " & CStr(biDoc.Properties($"{biDoc.Prefix}Document_Number").Value)
             End If
@@ -84,8 +84,8 @@ Namespace SalesPurchaseBase.Documents
         Public Overridable Function GetAttachmentFileName(biDoc As DocumentBase) As String
             Dim template = If(
                 biDoc.Prefix = "Sales",
-                m_Portal.GetUserRegistryEntryValue(Constants.Sales.Registry.SalesDocumentAttachmentNameTemplateString.Value, m_Portal.User.ID),
-                m_Portal.GetUserRegistryEntryValue(Constants.Purchase.Registry.PurchaseDocumentAttachmentNameTemplateString.Value, m_Portal.User.ID)
+                m_Portal.GetUserRegistryEntryValue(Nortavex.Business.Constants.Sales.Registry.SalesDocumentAttachmentNameTemplateString.Value, m_Portal.User.ID),
+                m_Portal.GetUserRegistryEntryValue(Nortavex.Business.Constants.Purchase.Registry.PurchaseDocumentAttachmentNameTemplateString.Value, m_Portal.User.ID)
             )
             Dim file As String
             If String.IsNullOrEmpty(template) Then
@@ -168,7 +168,7 @@ Namespace SalesPurchaseBase.Documents
                     Description_Description{m_Portal.User.CurrentLanguage} AS RemarksCL
                     FROM terpCaptions 
                     JOIN terpDescriptions ON Description_ID = Caption_ID
-                    WHERE Caption_BOID = {Constants.Common.Objects.TextBlock.Id}
+                    WHERE Caption_BOID = {Nortavex.Business.Constants.Common.Objects.TextBlock.Id}
                     AND Caption_ID = " & TextBlock_ID)
                 If ds.RowCount > 0 Then
                     Dim Remarks As String = ds.GetValueAsString(0, "Remarks")
@@ -347,7 +347,7 @@ Namespace SalesPurchaseBase.Documents
 
             constructionContext.SetValue(Of EmailFormat)("EmailFormat", Me.EmailFormat)
 
-            Dim emailItem = CType(biDoc.CreateItem(Constants.Activities.Objects.Email.Guid,
+            Dim emailItem = CType(biDoc.CreateItem(Nortavex.Business.Constants.Activities.Objects.Email.Guid,
                                                       constructionContext), Activities.EmailBase)
             emailItem.Properties("Activity_AssignedTo_Personnel_ID").Value = m_Portal.User.ID
             emailItem.Properties("Activity_Project_ID").ManagedValue = info.Project_ID

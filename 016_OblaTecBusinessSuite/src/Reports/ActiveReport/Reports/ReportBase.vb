@@ -887,7 +887,7 @@ Namespace Reports.ActiveReport.Reports
         Protected Overridable Sub OnFetchData(ByRef EOF As Boolean)
             Dim DtStart As Date
 
-            If Portal.LogGetTables Then
+            If OblaTec.BW2Browser.Portal.LogGetTables Then
                 DtStart = Date.Now
                 m_RE.Portal.Trace.Log("START FetchData for " & m_RowIndex, Me)
             End If
@@ -917,7 +917,7 @@ Namespace Reports.ActiveReport.Reports
                 m_AR.Fields.Item("Report.RuntimeDataRowIndex").Value = m_RowIndex + 1
                 m_RowIndex += 1
             End If
-            If Portal.LogGetTables Then
+            If OblaTec.BW2Browser.Portal.LogGetTables Then
                 Dim DtEnd As Date = Date.Now
                 m_RE.Portal.Trace.LogTiming("END FetchData for " & m_RowIndex & ":" & Format(DtEnd, "HH:mm:ss.ffff"), CInt(DtEnd.Subtract(DtStart).TotalMilliseconds))
             End If

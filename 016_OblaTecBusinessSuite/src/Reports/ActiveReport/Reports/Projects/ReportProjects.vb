@@ -32,10 +32,10 @@ Public Class DataProjectServiceSubreport
 
     Protected Overrides Sub OnAfterGetData()
         If Me.TableDetail.Columns.Exists("Service_DateStart") Then
-            Dim serviceDateStartColIdx As Integer = Me.TableDetail.Columns("Service_DateStart").Index
+            Dim serviceDateStartColIdx As Integer = Me.TableDetail.Columns.Column("Service_DateStart").Index
             Dim serviceDateStartDateColIdx As Integer = 0
             If Me.TableDetail.Columns.Exists("Service_DateStart_Date") Then
-                serviceDateStartDateColIdx = Me.TableDetail.Columns("Service_DateStart_Date").Index
+                serviceDateStartDateColIdx = Me.TableDetail.Columns.Column("Service_DateStart_Date").Index
             Else
                 serviceDateStartDateColIdx = Me.TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.tDate).Index
             End If
@@ -109,10 +109,10 @@ Public Class DataProjectBaseReport
         TableUtilities.SortByBW2Order(Me.TableDetail)
 
         If Me.TableDetail.Columns.Exists("Service_DateStart") Then
-            Dim serviceDateStartColIdx As Integer = Me.TableDetail.Columns("Service_DateStart").Index
+            Dim serviceDateStartColIdx As Integer = Me.TableDetail.Columns.Column("Service_DateStart").Index
             Dim serviceDateStartDateColIdx As Integer = 0
             If Me.TableDetail.Columns.Exists("Service_DateStart_Date") Then
-                serviceDateStartDateColIdx = Me.TableDetail.Columns("Service_DateStart_Date").Index
+                serviceDateStartDateColIdx = Me.TableDetail.Columns.Column("Service_DateStart_Date").Index
             Else
                 serviceDateStartDateColIdx = Me.TableDetail.Columns.Add("Service_DateStart_Date", DataTypeEnum.tDate).Index
             End If

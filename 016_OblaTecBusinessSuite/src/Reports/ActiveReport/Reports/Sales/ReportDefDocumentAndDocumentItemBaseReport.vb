@@ -333,7 +333,7 @@ Namespace Reports.ActiveReport.Reports.Sales
                     ' Copy the item properties from the original item to the new one
                     For lColumnIndex As Int32 = 0 To TableDetail.Columns.Count - 1
 
-                        Dim lPropertyName As String = TableDetail.Columns(lColumnIndex).Name
+                        Dim lPropertyName As String = TableDetail.Columns.Column(lColumnIndex).Name
                         ' The copy gets no WBS code. Its sort key is computed further down.
                         If lPropertyName <> "BW2WBSCode" AndAlso lPropertyName <> "BW2WBSCode_SortKey" Then
                             ' Set unique ID for SUBTOTAL property.
