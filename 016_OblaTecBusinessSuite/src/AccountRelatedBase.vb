@@ -662,7 +662,7 @@ Public Class AccountRelatedBase
 
             ' One folder is chosen for all selected items.
             Dim folderBrowserDialog As New FolderBrowserDialog With {.ShowNewFolderButton = True}
-            If folderBrowserDialog.ShowDialog() <> DialogResult.OK Then Exit Sub
+            If folderBrowserDialog.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
             Dim actionCallerFolder As String = folderBrowserDialog.SelectedPath
 
             ' Each item is opened read-only and closed after its file is written. An exception
@@ -693,7 +693,7 @@ Public Class AccountRelatedBase
             Dim vCardItem As VCard = AccountsContacts.CreateVCard()
 
             ' A fresh GUID subfolder keeps files from separate calls apart.
-            Dim newFolder As String = IO.Path.Combine(AccountsContacts.Portal.TempPath, Guid.NewGuid.ToString())
+            Dim newFolder As String = IO.Path.Combine(AccountsContacts.Portal.TempPath, System.Guid.NewGuid.ToString())
             ' Read before the vCard is closed.
             Dim vCardName As String = CStr(vCardItem.Properties("VCard_Name").Value)
 

@@ -192,7 +192,7 @@ Partial Public Class BusinessSuiteBase
         'Workaround for Multidocument handling using DocumentGrid.xml
         'Required fields needed for filtering (SQLWhere) are not accessary be loaded by grid itself.
         If Not Properties.Exists("Runtime_Option_Archive") AndAlso
-           GetDocumentAttachMode = DocumentAttachMode.DefaultTable Then
+           GetDocumentAttachMode = DocumentAttachMode.CopyAttachedDocument Then
             TG.RequiredFieldNames.Add("Document_IsAttachment")
             TG.RequiredFieldNames.Add("Document_RecycleBin")
             TG.RequiredFieldNames.Add("Document_Personnel_ID")

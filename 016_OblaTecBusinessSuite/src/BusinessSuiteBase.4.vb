@@ -114,7 +114,7 @@ Partial Public Class BusinessSuiteBase
             If e.Name = "MenuItemsRefreshed" Then
                 ' In link mode the delete button removes a relation, so its tooltip and picture
                 ' are swapped accordingly.
-                If Me.GetDocumentAttachMode = DocumentAttachMode.LinkDocument AndAlso sender.IsGridShowingDocumentsLinks Then
+                If Me.GetDocumentAttachMode = DocumentAttachMode.CreateDocumentLinkOnly AndAlso sender.IsGridShowingDocumentsLinks Then
                     Try
                         If sender.ToolBar.Exists("DeleteItem") Then
                             sender.ToolBar.Item("DeleteItem").SetToolTipTextKey("DeleteRelation")

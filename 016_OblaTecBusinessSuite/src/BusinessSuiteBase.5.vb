@@ -107,7 +107,7 @@ Partial Public Class BusinessSuiteBase
             ' is only queued here and archiving happens when the job engine runs it. A new
             ' GUID key makes every call a separate job.
             parameters("DocumentIDs") = String.Join(",", documentIDs)
-            JobEngine.JobEngine.AddJobToDBScript(DBScript:=dbs, JobType:="ArchiveDocuments", JobKey:=System.Guid.NewGuid.ToString, Parameters:=parameters)
+            OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(DBScript:=dbs, JobType:="ArchiveDocuments", JobKey:=System.Guid.NewGuid.ToString, Parameters:=parameters)
             dbs.Execute()
         End Using
     End Sub

@@ -261,7 +261,7 @@ Partial Public Class BusinessSuiteBase
         For i As Integer = 0 To PropNames.GetUpperBound(0) Step 1
             Dim PropName As String = PropNames(i)
             Select Case Mode
-                Case LinkMode.Default, LinkMode.ShortProperties
+                Case LinkMode.OnlyStandardProperties, LinkMode.OnlyStandardProperties
                     Dim Index As Integer = PropName.IndexOf("_"c)
                     If Index <= 0 Then
                         FillPropertyDocumentInfo(di, BItem.Properties(PropName))

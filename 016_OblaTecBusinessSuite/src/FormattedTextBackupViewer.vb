@@ -33,12 +33,12 @@ Public Class FormattedTextBackupViewer
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
 
-        Properties.Add("Runtime_PropertyName", Constants.Text, True)
-        Properties.Add("Runtime_Value", Constants.Text, True)
+        Properties.Add("Runtime_PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+        Properties.Add("Runtime_Value", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 
         ' Defaults to True, so backups load at layout time unless a caller clears this before
         ' layout completes.
-        Properties.Add("Runtime_LoadParentProperties", Constants.True_false, True).Value = True
+        Properties.Add("Runtime_LoadParentProperties", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True).Value = True
     End Sub
 
     Protected Overrides Sub OnLayoutComplete()

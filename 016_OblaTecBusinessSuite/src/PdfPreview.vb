@@ -78,8 +78,8 @@ Public Class PdfPreview
 
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
-        Properties.Add("Runtime_Document_ID", Constants.Reference, True)
-        Properties.Add("Runtime_File_Path", Constants.Text, True)
+        Properties.Add("Runtime_Document_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
+        Properties.Add("Runtime_File_Path", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
     End Sub
 
 

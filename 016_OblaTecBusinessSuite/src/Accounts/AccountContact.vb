@@ -390,7 +390,7 @@ AND CampaignTarget_SubscriptionStatus IN (0, 3)"
         ' Campaign targets and the active flag for all contacts are written in one transactional
         ' script. Nothing reaches the database before Execute.
         Using scr = portal.CreateTransactionalDBScript()
-            For Each id In ids
+            For Each id As Int64 In ids
                 campaignTargetActivationService.SetAccountContactActive(scr, id, isActive)
 
                 Dim bi As BusinessItem = scr.Portal.OpenItem(id)

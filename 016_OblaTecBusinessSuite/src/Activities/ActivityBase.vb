@@ -134,7 +134,7 @@ Public Class ActivityBase
                 DeleteInfo.DeleteLater(ItemID, BOI.ID)
                 DeleteToRecycleBin(ItemID, BOI.ID, BOI.Portal.User.ID, DeleteInfo.AdditionalDBScript)
             Else
-                Dim tmp As String = Guid.NewGuid.ToString()
+                Dim tmp As String = System.Guid.NewGuid.ToString()
                 Dim piclibguid As Int64 = DeleteInfo.Portal.GetItemIDbyGUID("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8")
                 DeleteInfo.BeforeDeleteDBScript.AddSelect("InlinePics_" & tmp,
                     "SELECT Activity_EmbeddedPictures_Document_ID FROM terpActivities WHERE Activity_ID=" & ItemID &
@@ -195,7 +195,7 @@ Public Class ActivityBase
 
         Dim se As New BW2Browser.ServerEventInfo(BW2Global.ServerEventEnum.DeleteEvent, itemId, itemBoid, userId, Int64.MaxValue, String.Empty, String.Empty)
         se.DataDictionary = GetItemAssignmentEventDetailsOnDelete(dbs.Portal, itemId, itemBoid)
-        dbs.Portal.PostServerEvent(dbs, se, TargetType.Group)
+        dbs.Portal.PostServerEvent(dbs, se, TargetType.All)
     End Sub
 
     Protected Overrides Sub OnLayout()

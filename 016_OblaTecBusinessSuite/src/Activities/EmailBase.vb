@@ -3538,7 +3538,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             Dim jobParams As New Specialized.NameValueCollection
             jobParams("ItemID") = CStr(ID)
             jobParams("Action") = "import"
-            JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", System.Guid.NewGuid().ToString(), jobParams, 0L, "")
+            OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", System.Guid.NewGuid().ToString(), jobParams, 0L, "")
             dbs.Execute()
         End Using
     End Sub

@@ -32,7 +32,7 @@ Public Class TapiSettingsExtender
             ' The drop-down offers only the voice-capable line names. Without a TelephoneHandler
             ' the property gets no list items.
             Dim lstAdresses As New Tools.ListItems(theHandler.GetAddresses().ToArray(), False)
-            lstAdresses.Type = Tools.ListItems.ListItemsType.StringValue
+            lstAdresses.Type = Tools.ListItems.ListItemsType.SingleSelect
             prop.ListItems = lstAdresses
         End If
         ' This must stay paired with the RemoveHandler in OnClose. Otherwise the settings item

@@ -312,7 +312,7 @@ Namespace Activities
         Private Sub MyLine_NewCall(ByVal sender As Object, ByVal e As JulMar.Atapi.NewCallEventArgs) Handles myLine.NewCall
             ts.Verbose0(String.Format("An incoming call triggered an event. State: {0}, Origin: {1}", e.Call.CallState, e.Call.CallOrigin))
             ' Only offering or accepted calls raise a popup; other states are ignored here.
-            If e.Call.CallState = CallState.Offering OrElse e.Call.CallState = CallState.Accepted Then
+            If e.Call.CallState = JulMar.Atapi.CallState.Offering OrElse e.Call.CallState = JulMar.Atapi.CallState.Accepted Then
                 ' CallOrigin is a flag set, so the internal bit is tested. Internal calls notify
                 ' only when ReceiveInternalPhoneCalls is on.
                 If (e.Call.CallOrigin And CallOrigins.Internal) = 0 OrElse Nortavex.Business.Constants.Activities.Registry.ReceiveInternalPhoneCalls.Value Then

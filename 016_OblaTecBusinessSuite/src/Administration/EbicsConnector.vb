@@ -152,7 +152,7 @@ Namespace Administration
                     ' A version 4 configuration is upgraded to H005 on every save that reaches
                     ' this point.
                     If connectorConfiguration.EbicsVersion = PrimeEbicsVersion.H004 Then
-                        connectorConfiguration.UpdateToH005(IO.Path.Combine(BW2Browser.Portal.TempPath, "Ebics"))
+                        connectorConfiguration.UpdateToH005(IO.Path.Combine(Me.Portal.TempPath, "Ebics"))
                     End If
 
                     Properties("ExternalConnector_ConfigXML").Value = connectorConfiguration.BuildXml()
@@ -293,14 +293,14 @@ Namespace Administration
         Public Sub GetBankKeys()
             If connectorOpenMode <> EbicsConnectorOpenMode.WithoutPin Then
                 If CType(Properties("ExternalConnector_Status_Dimension_ID").Value, Long) = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusIniAndHiaSent.Id Then
-                    Dim bankKeys As Tuple(Of Byte(), Byte()) = connectorConfiguration.DownloadBankKeys(IO.Path.Combine(BW2Browser.Portal.TempPath, "Ebics"))
+                    Dim bankKeys As Tuple(Of Byte(), Byte()) = connectorConfiguration.DownloadBankKeys(IO.Path.Combine(Me.Portal.TempPath, "Ebics"))
                     Dim dialog As BusinessItem = CreateItem(Nortavex.Business.Constants.Finance.Objects.EbicsAcceptBankKeysDialog.Guid, False)
                     ' The hashes are shown as 16 bytes per line so the user can compare them with
                     ' the bank's letter.
                     dialog.Properties("Runtime_BankAuthenticationPubKeyHash").Value = FormatHex(bankKeys.Item1, 16)
                     dialog.Properties("Runtime_BankEncryptionPubKeyHash").Value = FormatHex(bankKeys.Item2, 16)
                     If dialog.ShowDialog() = OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK Then
-                        connectorConfiguration.AcceptBankKeys(IO.Path.Combine(BW2Browser.Portal.TempPath, "Ebics"))
+                        connectorConfiguration.AcceptBankKeys(IO.Path.Combine(Me.Portal.TempPath, "Ebics"))
                         Properties("ExternalConnector_Status_Dimension_ID").Value = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusActivated.Id
                     Else
                         ' On decline the status stays IniAndHiaSent, so the keys can be downloaded
@@ -324,7 +324,7 @@ Namespace Administration
                 ' status to IniAndHiaSent. Any other status throws.
                 If status = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusCreated.Id _
                     OrElse status = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusHiaSent.Id Then
-                    connectorConfiguration.SendIniToBank(IO.Path.Combine(BW2Browser.Portal.TempPath, "Ebics"))
+                    connectorConfiguration.SendIniToBank(IO.Path.Combine(Me.Portal.TempPath, "Ebics"))
                     If status = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusCreated.Id Then
                         Properties("ExternalConnector_Status_Dimension_ID").Value = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusIniSent.Id
                     Else
@@ -345,7 +345,7 @@ Namespace Administration
                 ' throws.
                 If status = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusCreated.Id _
                     OrElse status = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusIniSent.Id Then
-                    connectorConfiguration.SendHiaToBank(IO.Path.Combine(BW2Browser.Portal.TempPath, "Ebics"))
+                    connectorConfiguration.SendHiaToBank(IO.Path.Combine(Me.Portal.TempPath, "Ebics"))
                     If status = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusCreated.Id Then
                         Properties("ExternalConnector_Status_Dimension_ID").Value = Nortavex.Business.Constants.Finance.Dimensions.EbicsConnectorStatusHiaSent.Id
                     Else
@@ -369,7 +369,7 @@ Namespace Administration
         Public Sub CheckConnectorConfigurationState()
             If connectorOpenMode <> EbicsConnectorOpenMode.WithoutPin Then
                 ' The result is both traced and shown to the user.
-                Dim lstate As String = connectorConfiguration.CheckConnectorConfigurationState(IO.Path.Combine(BW2Browser.Portal.TempPath, "Ebics"))
+                Dim lstate As String = connectorConfiguration.CheckConnectorConfigurationState(IO.Path.Combine(Me.Portal.TempPath, "Ebics"))
                 ts.Information0(lstate)
                 ShowInformation(Of OblaTec.BW2Browser.IInteractive)(lstate, "Prime", False, Nothing)
             End If

@@ -1437,7 +1437,7 @@ AND WorkflowInstance_Status <> 2")
 				Dim interact As ChangeSupportRequestStatus = DirectCast(
 				biSupportRequest.CreateItem("ed529f8e-c286-460b-96e0-e3807efa4e29"), ChangeSupportRequestStatus)
 				Try
-					For Each guid In statusGuids
+					For Each guid As String In statusGuids
 						interact.AddTransition(guid)
 					Next
 					If interact.ShowDialog() = BW2DialogResult.OK Then

@@ -425,7 +425,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				para("UserID") = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID
 				para("Action") = "archive"
 
-				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", Guid.NewGuid.ToString(), para, 0L, "")
+				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", System.Guid.NewGuid.ToString(), para, 0L, "")
 				dbs.Execute()
 			End Using
 			loopCount += modCount
@@ -1097,7 +1097,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				parameters("ItemGuid") = DeleteInfo.Portal.GetItemGUIDbyID(ItemID)
 				parameters("Action") = "delete"
 
-				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(DeleteInfo.AdditionalDBScript, "ArchiveDocuments", Guid.NewGuid.ToString(), parameters, 0L, "")
+				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(DeleteInfo.AdditionalDBScript, "ArchiveDocuments", System.Guid.NewGuid.ToString(), parameters, 0L, "")
 			End If
 			' The stored file is removed only after the database delete has been performed. The
 			' handler removes itself so it runs exactly once.

@@ -917,7 +917,7 @@ Namespace Documents
             ' The document is saved locked to this user and machine before EditDocument opens it.
             document.Properties("Document_Lock_User_ID").Value = Portal.User.ID
             document.Properties("Document_Lock_Date").Value = Date.Now
-            document.Properties("Document_Lock_Computer").Value = Environment.MachineName
+            document.Properties("Document_Lock_Computer").Value = System.Environment.MachineName
             document.Save(dbs)
             ' Uses its own script and transaction, separate from dbs; failures are only logged.
             RaiseRefreshCount(document)

@@ -120,7 +120,7 @@ Namespace Financials
             dialog.FileName = reportingTill.ToString("yyyyMMdd") & "_eMWST.xml"
 
             ' An empty return tells the caller to skip writing.
-            If dialog.ShowDialog() <> DialogResult.OK Then Return ""
+            If dialog.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Return ""
 
             ' Remember path in settings
             Dim folder As String = System.IO.Path.GetDirectoryName(dialog.FileName)

@@ -92,7 +92,7 @@ Namespace ImportExport
                         itemID = CLng(Me.FindExistingItemID())
                         ' With ImportOption Add, a new contract is created even when a matching
                         ' one already exists.
-                        If itemID = 0 OrElse Me.ImportOption = ImportOptionEnum.Add Then
+                        If itemID = 0 OrElse Me.ImportOption = ImportOptionEnum.CreateAlways Then
                             If Me.ImportOption <> ImportOptionEnum.OverrideOnlyExistingData Then
                                 m_Contract = m_BItem.CreateItem(m_BOGUID, True)
                             End If

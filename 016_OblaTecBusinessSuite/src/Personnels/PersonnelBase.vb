@@ -620,7 +620,7 @@ Namespace Personnels
             Dim ParametersFields As New Specialized.NameValueCollection
             ParametersFields.Item("User_Code") = CStr(Properties("User_Code").Value)
             ' This only queues a job, which is why the message says the export is scheduled.
-            JobEngine.JobEngine.AddJobToDBScript(dbs, "ExportAllEmails", System.Guid.NewGuid.ToString, ParametersFields)
+            OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ExportAllEmails", System.Guid.NewGuid.ToString, ParametersFields)
             dbs.Execute()
 
             MsgBox("Export has been scheduled.", "Prime")
@@ -651,7 +651,7 @@ Namespace Personnels
                                 fields.Item("Days") = days
                                 fields.Item("UserID") = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID.ToString
                                 fields.Item("Action") = "archive"
-                                JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", Guid.NewGuid.ToString, fields)
+                                OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", System.Guid.NewGuid.ToString, fields)
                             Next
                             dbs.Execute()
                         End Using
@@ -679,7 +679,7 @@ Namespace Personnels
                         fields.Item("DocumentIdentifier") = identifier.ToString
                         fields.Item("UserID") = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID.ToString
                         fields.Item("Action") = "archive"
-                        JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", Guid.NewGuid.ToString, fields)
+                        OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", System.Guid.NewGuid.ToString, fields)
                     Next
                     dbs.Execute()
                 End Using
@@ -716,7 +716,7 @@ Namespace Personnels
                         dbs.AddSQL("DELETE FROM [dbo].[tbw2UserSettings] WHERE [UserSetting_User_ID] = " & currentUserId)
                         Dim serverEvent = New ServerEventInfo(BW2Global.ServerEventEnum.UpdateEvent, currentUserId, currentUserBoid)
                         serverEvent.DataDictionary.Add("ResetUserSettings", currentUserId.ToString())
-                        aci.GetCallingBusinessItem(False).Portal.PostServerEvent(dbs, serverEvent, ServerEventContext.TargetType.Configuration)
+                        aci.GetCallingBusinessItem(False).Portal.PostServerEvent(dbs, serverEvent, ServerEventContext.TargetType.All)
                     Else
                         unprocessedUsers.Add(currentUserId)
                     End If

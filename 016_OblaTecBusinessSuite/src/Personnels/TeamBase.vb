@@ -64,7 +64,7 @@ Namespace Personnels
                     params("ItemID") = ItemID.ToString()
                     params("Days") = days
                     params("Action") = "archive"
-                    JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", Guid.NewGuid.ToString, params)
+                    OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", System.Guid.NewGuid.ToString, params)
                 Next
                 dbs.Execute()
             End Using

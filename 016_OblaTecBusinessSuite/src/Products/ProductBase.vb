@@ -1073,7 +1073,7 @@ UNION
 
         Dim priceMigrationService As PriceMigration.IPriceMigrationService = Nortavex.ContainerFactory.GetItem(Of PriceMigration.IPriceMigrationService)()
 
-        For Each uniqueId In aci.RelatedItemUniqueIdRange
+        For Each uniqueId As Nortavex.ObjectModel.ItemUniqueId In aci.RelatedItemUniqueIdRange
             ' Items of the variant product object are skipped. Only the other selected items are
             ' migrated.
             If uniqueId.Boid <> Nortavex.Business.Constants.Products.Objects.VariantProduct.Id Then
@@ -1091,7 +1091,7 @@ UNION
 
         Dim priceMigrationService As PriceMigration.IPriceMigrationService = Nortavex.ContainerFactory.GetItem(Of PriceMigration.IPriceMigrationService)()
 
-        For Each uniqueId In aci.RelatedItemUniqueIdRange
+        For Each uniqueId As Nortavex.ObjectModel.ItemUniqueId In aci.RelatedItemUniqueIdRange
             If uniqueId.Boid <> Nortavex.Business.Constants.Products.Objects.VariantProduct.Id Then
                 priceMigrationService.MigratePurchasePrice(uniqueId.Id)
             End If

@@ -269,7 +269,7 @@ AND {5}PaymentOrderItem_Status IN (
 			ofd.Filter = "XML files (*.xml)|*.xml"
 			ofd.Multiselect = False
 
-			If ofd.ShowDialog = DialogResult.OK Then
+			If ofd.ShowDialog = System.Windows.Forms.DialogResult.OK Then
 				Dim result As String = ProcessPain002(File.ReadAllText(ofd.FileName), aci.GetCallingBusinessItem(False).Portal)
 				aci.GetCallingBusinessItem(False).ShowInformation(Of IInteractive)(result, "Prime", False, Nothing)
 			End If

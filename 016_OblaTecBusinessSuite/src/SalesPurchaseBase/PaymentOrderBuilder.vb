@@ -214,7 +214,7 @@ Namespace SalesPurchaseBase
             ' ISO 20022 groups may mix payment dates, so the processing date in the identifier
             ' comes only from the first document.
             Dim processingDate As Date = groupPaymentDocuments.FirstOrDefault().PaymentDate
-            Dim defaultPaymentItemStatus As PaymentOrderItemStatus = PaymentOrderItemStatus.Raised
+            Dim defaultPaymentItemStatus As PaymentOrderItemStatus = PaymentOrderItemStatus.Processing
             Dim documentsDictionary As New Dictionary(Of Long, PaymentDocumentInfo)()
             Dim paymentFile As PaymentGeneratorResult
             For Each paymentDocument As PaymentOrderLineData In groupPaymentDocuments
@@ -230,7 +230,7 @@ Namespace SalesPurchaseBase
             If groupPaymentDocuments.FirstOrDefault().PaymentFileType = Constants.Finance.Dimensions.PaymentFileTypeIso20022.Id Then
                 fileExt = ".xml"
                 paymentFile = CreatePaymentIso20022Order(prefix, uniqId, documentsDictionary)
-                defaultPaymentItemStatus = PaymentOrderItemStatus.Raised
+                defaultPaymentItemStatus = PaymentOrderItemStatus.Processing
             Else 'Dta obsolete
                 Throw New LocalizableException("DtaEzagObsolete", "'DTA' and 'EZAG' payment types are obsolete")
             End If

@@ -150,7 +150,7 @@ Namespace Services
           TrySetDefaultValue(String.Join(";", parentDefaultValue.Value), Properties(parentDefaultValue.Key))
         Next
         TrySetDefaultValue("Activity_ID;Case_ID;CaseTask_ID", Properties("Service_Item_ID"))
-        TryAssignCustomParentProperty(Properties("Service_Item_ID"), Properties("Service_Appointment_Activity_ID"), Activities.Objects.Appointment.Id)
+        TryAssignCustomParentProperty(Properties("Service_Item_ID"), Properties("Service_Appointment_Activity_ID"), Nortavex.Business.Constants.Activities.Objects.Appointment.Id)
         TryAssignCustomParentProperty(Properties("Service_Item_ID"), Properties("Service_ServiceOrder_Case_ID"), CustomerServices.Objects.SupportRequest.Id)
 
       End If

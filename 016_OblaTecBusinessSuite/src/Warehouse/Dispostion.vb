@@ -33,7 +33,7 @@ Namespace Warehouse
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
             With Properties.Add(ProductVariantPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tGUID, True, ContentType.ctNormal, 0)
-                .BrowseGUID = Products.Groups.ProductVariants.Guid
+                .BrowseGUID = Nortavex.Business.Constants.Products.Groups.ProductVariants.Guid
                 .RequiresValue = True
             End With
             With Properties.Add("Runtime_TargetDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True, ContentType.ctNormal, 0)
@@ -102,7 +102,7 @@ Namespace Warehouse
         Private Sub ChangeAssemblingDocumentPageVisibility()
             Dim pvid = Properties(ProductVariantPropertyName).ValueAsInt64
             ' A variant id of 0 counts as no assembly, and Portal is not asked.
-            Dim isAssembly = pvid <> 0 AndAlso Portal.GetItemBOID(pvid) = Products.Objects.BillOfMaterials.Id
+            Dim isAssembly = pvid <> 0 AndAlso Portal.GetItemBOID(pvid) = Nortavex.Business.Constants.Products.Objects.BillOfMaterials.Id
             Dim tg As TreeGrid = Me.Host.Control("TGAssemblingDocuments")
             ' The assembling documents page is shown only for bill-of-materials variants.
             If tg IsNot Nothing Then tg.Page.Visible = isAssembly

@@ -807,7 +807,7 @@ Namespace Catalogs.Export
 						ChapterPrintInfos.Add(prtInfo)
 						totalCount += (prtInfo.GetUpperBound(0) + 1) * Count
 					Next
-				Case Dialog.DialogBase.Range.OnlyCurrent, Dialog.DialogBase.Range.CurrentWithSubElements
+				Case Dialog.DialogBase.Range.OnlyCurrent, Dialog.DialogBase.Range.FromCurrent
 					Dim idx As Integer = GetCatalogStructureRowIndex(m_Engine.BusinessItem.ID)
 					Dim objtype As CatalogElement.Type = GetCatalogStructureType(idx)
 					' Only groupings, custom elements and product families expand to their

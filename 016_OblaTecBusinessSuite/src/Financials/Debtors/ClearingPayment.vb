@@ -95,7 +95,7 @@ Namespace Financials.Debtors
 			menutmp = Menus.AddInfoMenuItem("Saldo:", "Saldo:")
 			menutmp.SetSize(0)
 			menutmp.AutoSize = True
-			menutmp.Alignment = TextAlignment.LeftCenter
+			menutmp.Alignment = TextAlignment.Left
 			Menus.AddInfoMenuItem("Saldo", "")
 		End Sub
 
@@ -262,7 +262,7 @@ Namespace Financials.Debtors
 					End If
 
 					Dim earliestPossibleClearingDate = GetEarliestPossibleClearingDate()
-					Dim parameters = SettleDocumentsParameters.GetValues(Me, CompanyId, Sales.Objects.ReductionOfRevenues.Id, earliestPossibleClearingDate)
+					Dim parameters = SettleDocumentsParameters.GetValues(Me, CompanyId, Nortavex.Business.Constants.Sales.Objects.ReductionOfRevenues.Id, earliestPossibleClearingDate)
 					If Not IsNothing(parameters) Then
 						Dim clearingParameters = CreateClearingParameters()
 						clearingParameters.ClearingDate = parameters.PaymentDate
@@ -274,7 +274,7 @@ Namespace Financials.Debtors
 					End If
 				Case "CreateAdditionalRevenue"
 					Dim clearingDate As DateTime = GetEarliestPossibleClearingDate()
-					Dim parameters = SettleDocumentsParameters.GetValues(Me, CompanyId, Sales.Objects.AdditionalRevenue.Id, clearingDate)
+					Dim parameters = SettleDocumentsParameters.GetValues(Me, CompanyId, Nortavex.Business.Constants.Sales.Objects.AdditionalRevenue.Id, clearingDate)
 					If Not IsNothing(parameters) Then
 						Dim clearingParameters = CreateClearingParameters()
 						clearingParameters.ClearingDate = parameters.PaymentDate

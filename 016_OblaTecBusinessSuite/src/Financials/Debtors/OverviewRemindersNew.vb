@@ -92,7 +92,7 @@ WHERE ([{{SQLTemplate.SalesDocuments.WhereDebtorsRemindingGroup}}])
 AND ([{{SQLTemplate.SalesDocuments.WhereStatusDebtorActive}}])
 AND SalesDocument_AmountTotal <> 0 AND SalesDocument_Account_ID = {accountID} AND SalesDocument_CompanySite_ID={companySiteID} AND SalesDocument_Currency_ID={currencyID}"
 
-                    If Sales.Registry.RemindOnlyIfDue.Value Then
+                    If Nortavex.Business.Constants.Sales.Registry.RemindOnlyIfDue.Value Then
                         ' Documents without a due date are still reminded.
                         whereStr &= " AND (SalesDocument_DateDue IS NULL OR SalesDocument_DateDue <= GETDATE())"
                     End If

@@ -41,7 +41,7 @@ Namespace Sales.Documents
                 ' A zero provider ID stops the whole loop, so pairs after this row get no status
                 ' request.
                 If providerID = 0 Then
-                    EBillService.ts.TraceEvent(Diagnostics.TraceEventType.Information, 0, "Account doesn't have EBilling service account")
+                    EBillService.ts.TraceEvent(System.Diagnostics.TraceEventType.Information, 0, "Account doesn't have EBilling service account")
                     Throw New BW2Exception("Account doesn't have EBilling service account")
                 End If
                 Dim companyid As Long = CLng(table.GetValue(k, "SalesDocument_Company_ID"))

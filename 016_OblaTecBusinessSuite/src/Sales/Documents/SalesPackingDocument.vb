@@ -82,9 +82,9 @@ Namespace Sales.Documents
                     ' repeated id is added twice.
                     Me.AddItem(CreateSalesPackingDocumentItem(m_biSalesDocument, salesDocumentItemId))
                 Next
-                ts.TraceEvent(Diagnostics.TraceEventType.Verbose, 0, "Loaded sales document {0} into a packing document with {1} from total {2} product document items", CInt(m_biSalesDocument.Properties("SalesDocument_Number").Value), Me.ItemCount, m_TotalDocumentItemCount)
+                ts.TraceEvent(System.Diagnostics.TraceEventType.Verbose, 0, "Loaded sales document {0} into a packing document with {1} from total {2} product document items", CInt(m_biSalesDocument.Properties("SalesDocument_Number").Value), Me.ItemCount, m_TotalDocumentItemCount)
             Catch ex As Exception
-                ts.TraceEvent(Diagnostics.TraceEventType.Error, 0, "Failed to load sales document items into packing document: {0}", ex)
+                ts.TraceEvent(System.Diagnostics.TraceEventType.Error, 0, "Failed to load sales document items into packing document: {0}", ex)
                 ' Closes the items already added, so a partial load does not leave them open. The
                 ' rethrow keeps the original exception.
                 CloseDocumentItems()
@@ -170,7 +170,7 @@ Namespace Sales.Documents
                 Try
                     m_biSalesDocumentItem.Close()
                 Catch ex As Exception
-                    ts.TraceEvent(Diagnostics.TraceEventType.Error, 0, "Failed to close sales document item from a packing document item: {0}", ex)
+                    ts.TraceEvent(System.Diagnostics.TraceEventType.Error, 0, "Failed to close sales document item from a packing document item: {0}", ex)
                 End Try
             End Sub
 

@@ -53,7 +53,7 @@ Namespace SalesPurchaseBase.Documents
             End If
 
             Dim documentCode As String
-            documentCode = Documents.SalesPurchaseDocuments.DocumentCode(Me.BusinessObject.ID)
+            documentCode = SalesPurchaseDocuments.DocumentCode(Me.BusinessObject.ID)
             ' Lowercasing with the invariant culture keeps the match independent of the user's
             ' culture. A missing code matches no case.
             Select Case If(documentCode Is Nothing, Nothing, documentCode.ToLower(System.Globalization.CultureInfo.InvariantCulture))

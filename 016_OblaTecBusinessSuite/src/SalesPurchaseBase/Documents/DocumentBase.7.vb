@@ -632,7 +632,7 @@ AND {Prefix}Document_Edit_Status_Dimension_ID <> " & DocumentEditStatus.ID.Close
                 ServerEventEnum.DeleteEvent, itemId, itemBoid, userId, Long.MaxValue, String.Empty, String.Empty) With {.DataDictionary = GetItemAssignmentEventDetailsOnDelete(p, itemId, itemBoid)}
             ' The event is posted into the same script, so it is raised together with the deletion
             ' statements queued above.
-            p.PostServerEvent(dbs, sse, ServerEventContext.TargetType.None)
+            p.PostServerEvent(dbs, sse, ServerEventContext.TargetType.All)
         End Sub
 
         Public Shared Sub OnPostServerDeleteEvent(se As OblaTec.BW2Browser.BusinessObjects.BusinessItem.PostServerEventStructure)

@@ -63,7 +63,7 @@ Namespace Reports.ActiveReport.Designer
                     ' the current binding, and the returned string is discarded.
                     Call GetDataField("Control")
                 Catch ex As Exception
-                    BW2Browser.Infos.Portal.Trace.Log(ex, Me)
+                    Me.Portal.Trace.Log(ex, Me)
                 End Try
             End If
         End Sub
@@ -397,7 +397,7 @@ Namespace Reports.ActiveReport.Designer
                     End Select
                 End If
             Catch ex As Exception
-                BW2Browser.Infos.Portal.Trace.Log(ex, Me)
+                Me.Portal.Trace.Log(ex, Me)
                 If Visible Then MsgBox(ex.ToString, "Prime", BW2Browser.Forms.MessageBoxStyle.Critical, BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
             End Try
         End Sub
@@ -572,9 +572,9 @@ Namespace Reports.ActiveReport.Designer
 
         '----------------------------------------DataFields
         Private Sub AddCachedFields(BOID As Int64, ListItems As OblaTec.BW2Browser.Tools.ListItems)
-            If Not BW2Browser.Infos.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(BOID) _
-                AndAlso BW2Browser.Infos.Portal.ConfigurationInfo.BusinessObjectInfos.Exists(BOID) Then
-                Dim BOInfo As OblaTec.BW2Browser.Infos.BusinessObjectInfo = BW2Browser.Infos.Portal.ConfigurationInfo.BusinessObjectInfos(BOID)
+            If Not Me.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(BOID) _
+                AndAlso Me.Portal.ConfigurationInfo.BusinessObjectInfos.Exists(BOID) Then
+                Dim BOInfo As OblaTec.BW2Browser.Infos.BusinessObjectInfo = Me.Portal.ConfigurationInfo.BusinessObjectInfos(BOID)
                 If BOInfo IsNot Nothing Then
                     Dim i = 0
                     Dim Props() As String = Split(BOInfo.CachedProperties, ";")
@@ -616,7 +616,7 @@ Namespace Reports.ActiveReport.Designer
                 ' When nothing is chosen yet, the field name itself is tried as the default
                 ' translation.
                 If Value = "" Then Value = FieldName
-                Dim ListItems As New OblaTec.BW2Browser.Tools.ListItems(OblaTec.BW2Browser.Infos.Portal.Cache.GetCacheFields(FieldName), False)
+                Dim ListItems As New OblaTec.BW2Browser.Tools.ListItems(Me.Portal.Cache.GetCacheFields(FieldName), False)
 
                 ' If the cache has no fields for this name, the field itself is the only real
                 ' choice.
@@ -667,13 +667,13 @@ Namespace Reports.ActiveReport.Designer
                             AddCachedFields(CType(m_Designer, Designer).ReportEngine.ReportBusinessObjectID, ListItems)
                         End If
                     Else
-                        Dim CacheLevels() As Int64 = BW2Browser.Infos.Portal.Cache.GetTranslationTree(TranslationField).GetLastLevelBOIDs
+                        Dim CacheLevels() As Int64 = Me.Portal.Cache.GetTranslationTree(TranslationField).GetLastLevelBOIDs
                         For Level = 0 To CacheLevels.GetUpperBound(0)
                             AddCachedFields(CacheLevels(Level), ListItems)
                         Next
                     End If
                 Catch ex As Exception
-                    BW2Browser.Infos.Portal.Trace.Log(ex, Me)
+                    Me.Portal.Trace.Log(ex, Me)
                 End Try
                 Properties(sTranslateFormat).ListItems = ListItems
                 If ListItems.KeyExists(Value) Then Properties(sTranslateFormat).ManagedValue = Value
