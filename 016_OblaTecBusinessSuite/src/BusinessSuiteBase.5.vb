@@ -295,7 +295,7 @@ Partial Public Class BusinessSuiteBase
     Public Shared Sub OnAddActionsMenu(ByVal sharedactions As OblaTec.BW2Browser.BusinessObjects.SharedActions, ByVal ItemID As Long, ByVal boi As OblaTec.BW2Browser.Infos.BusinessObjectInfo)
         AddReportActions(SharedActions:=sharedactions)
         AddTemplateActions(SharedActions:=sharedactions, BOInfo:=boi)
-        AddCreateLinkActions(SharedActions:=sharedactions, BOInfo:=boi)
+        AddCreateLinkActions(SharedActions:=sharedactions, boi:=boi)
         AddIdentifierActions(SharedActions:=sharedactions, ItemID:=ItemID, BOInfo:=boi)
         AddAdditionalRelationsActions(SharedActions:=sharedactions, ItemID:=ItemID, BOInfo:=boi)
 

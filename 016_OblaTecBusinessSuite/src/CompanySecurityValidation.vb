@@ -238,7 +238,7 @@ Public MustInherit Class CompanySecurityValidation
     ''' All or nothing: any missing or ResolveID property makes the whole result Nothing. An empty
     ''' name list gives an empty list.
     ''' </summary>
-    Protected Function GetOwnerPropertyInt64Values(propertyNames As IEnumerable(Of String)) As IEnumerable(Of Int64)
+    Protected Function GetOwnerPropertyInt64Values(ParamArray propertyNames As String()) As IEnumerable(Of Int64)
         If Not m_biOwner Is Nothing AndAlso Not m_biOwner.IsClosed Then
             Dim ids As New List(Of Int64)
             For Each propertyName In propertyNames

@@ -54,7 +54,7 @@ Public Class CaseBase
 
     Protected Overrides Sub OnLayout()
         Try
-            Me.DisplayInformationBar(CLng(Me.Properties("Case_Item_ID").Value))
+            Me.DisplayInformationBar(CLng(Me.Properties("Case_Item_ID").Value), 0)
         Catch ex As Exception
             ' A failing information bar is only logged, so the form still lays out.
             Portal.Trace.Log(ex, Me)

@@ -32,7 +32,7 @@ Namespace Common
         ''' Returns True only when the dialog ends with OK, which only RT_SaveAndClose sets. The
         ''' item is closed either way.
         ''' </summary>
-        Public Shared Function ShowDialog(item As OblaTec.BW2Browser.BusinessObjects.BusinessItem, TG As OblaTec.BW2Browser.Controls.TreeGrid, table As OblaTec.BW2Browser.Tools.Table, index As Integer, BOID As Long, VBOGUID As String) As Boolean
+        Public Overloads Shared Function ShowDialog(item As OblaTec.BW2Browser.BusinessObjects.BusinessItem, TG As OblaTec.BW2Browser.Controls.TreeGrid, table As OblaTec.BW2Browser.Tools.Table, index As Integer, BOID As Long, VBOGUID As String) As Boolean
             Dim vi As OblaTec.BusinessSuite.Common.VirtualItem
             Dim res As Boolean = False
 

@@ -75,7 +75,7 @@ Public Class DocumentType
     End If
 
     ' A True result means the security helper has handled the key, so nothing else runs.
-    If Not SecuritySetting.HandleSecuritySettingActionClick(Key, Me, IsSecurityEditable, "DocumentType_Private_Dimension_ID") Then
+    If Not SecuritySetting.HandleSecuritySettingActionClick(Key, Me, IsSecurityEditable, "DocumentType_Private_Dimension_ID", False) Then
       'Link document to different objects
       If (Key.IndexOf("Create:", StringComparison.InvariantCultureIgnoreCase) >= 0) Then
         If [ReadOnly] OrElse (ID = 0) Then

@@ -15,11 +15,11 @@ Public Class Transfer
         MyBase.OnCreate()
 
         Menus.Add("Transfer", "Transfer", "filetransfer")
-        Me.Properties.Add("Runtime_UpToDate", BusinessPropertyDataTypeEnum.tDate, True).Value = Date.Today
+        Me.Properties.Add("Runtime_UpToDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True).Value = Date.Today
         ' The default range runs from 1 January of the current year to today.
-        Me.Properties.Add("Runtime_FromDate", BusinessPropertyDataTypeEnum.tDate, True).Value = New Date(Date.Today.Year, 1, 1)
-        Me.Properties.Add("Runtime_TransferDebtors", BusinessPropertyDataTypeEnum.tBoolean, True).Value = True
-        Me.Properties.Add("Runtime_TransferCreditors", BusinessPropertyDataTypeEnum.tBoolean, True).Value = True
+        Me.Properties.Add("Runtime_FromDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, True).Value = New Date(Date.Today.Year, 1, 1)
+        Me.Properties.Add("Runtime_TransferDebtors", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True).Value = True
+        Me.Properties.Add("Runtime_TransferCreditors", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True).Value = True
     End Sub
 
     Protected Overrides Sub OnFillToolBar()

@@ -404,7 +404,7 @@ Namespace KnowledgeDesktop
             Try
                 SyncLock Me
                     If Not tagFolderIds.IsEmpty() Then
-                        For Each id In tagFolderIds.Keys
+                        For Each id As Long In tagFolderIds.Keys
                             ' A missing entry in m_htCurrCounts reads as 0, so a first count of 0
                             ' causes no redraw. Only values of zero or more are stored, so a -1
                             ' never overwrites the last count shown.
@@ -416,7 +416,7 @@ Namespace KnowledgeDesktop
                     End If
 
                     If Not matrixRow.IsEmpty() Then
-                        For Each id In matrixRow.Keys
+                        For Each id As Long In matrixRow.Keys
                             If matrixRow(id) >= 0 AndAlso CInt(m_htCurrCounts(id)) <> matrixRow(id) Then
                                 m_htCurrCounts(id) = matrixRow(id)
                                 updateNeeded = True
@@ -1063,11 +1063,11 @@ Namespace KnowledgeDesktop
                     ' "WarningCheckedOutDocuments".
                     If docCheckCount > 1 Then docCheckMsg = docCheckMsg & "s"
                     If Portal.RegistryEntryBoolean("575a42b0-0eff-458b-b566-4dec904ca924") Then
-                        MsgBox("Error" & docCheckMsg, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, dictParam)
+                        MsgBox("Error" & docCheckMsg, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Exclamation, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, dictParam)
                         cancel = True
                     Else
                         ' Answering Yes keeps the application open.
-                        If MsgBox("Warning" & docCheckMsg, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.YesNo, dictParam) = MessageBoxButton.Yes Then
+                        If MsgBox("Warning" & docCheckMsg, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Exclamation, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.YesNo, dictParam) = OblaTec.BW2Browser.Forms.MessageBoxButton.Yes Then
                             cancel = True
                         End If
                     End If

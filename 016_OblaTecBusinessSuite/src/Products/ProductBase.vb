@@ -731,7 +731,7 @@ Where ProductVariantDisposition_ProductVariant_ID = {ID}
     End Sub
 
     Private Sub RemoveItems(itemUniqueIds As List(Of ItemUniqueId), deleteInfo As BW2Browser.DeleteInfo)
-        For Each uniqueId In itemUniqueIds
+        For Each uniqueId As ItemUniqueId In itemUniqueIds
             deleteInfo.DeleteItem(uniqueId)
         Next
     End Sub

@@ -304,7 +304,7 @@ Namespace Warehouse
             Try
 
 
-               For Each id In orderIds.Keys
+               For Each id As Long In orderIds.Keys
                   Dim order = GetPackingDocument(id, orderIds(id))
                   Try
                      For Each docItem In order.DocumentItems
@@ -341,7 +341,7 @@ Namespace Warehouse
          Dim orderIds As Dictionary(Of Long, List(Of Long)) = GetSelectedPackingDocumentIds(True)
          If orderIds.Count > 0 Then
             Dim packing = GetMultipleItemPacking()
-            For Each id In orderIds.Keys
+            For Each id As Long In orderIds.Keys
                Dim order = GetPackingDocument(id, orderIds(id))
                ' Each item is unpacked and committed separately, and the order is closed even if
                ' one fails.
@@ -369,7 +369,7 @@ Namespace Warehouse
 
             Try
 
-               For Each id In orderIds.Keys
+               For Each id As Long In orderIds.Keys
                   Dim order = GetPackingDocument(id, orderIds(id))
                   Try
                      For Each docItem In order.DocumentItems
@@ -400,7 +400,7 @@ Namespace Warehouse
          Dim orderIds As Dictionary(Of Long, List(Of Long)) = GetSelectedPackingDocumentIds(False)
          If orderIds.Count > 0 Then
             Dim packing = GetSingleItemPacking()
-            For Each id In orderIds.Keys
+            For Each id As Long In orderIds.Keys
                Dim order = GetPackingDocument(id, orderIds(id))
                Try
                   For Each docItem In order.DocumentItems

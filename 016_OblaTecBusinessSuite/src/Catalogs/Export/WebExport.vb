@@ -20,10 +20,10 @@ Namespace Catalogs.Export
 
 		' Allgemeine Parameter
 		Public ShowCategoriesToLevel As Integer = 0
-		Public ShowProductVariants As ShowProductVariant = WebExport.ShowProductVariant.UseDefault
-		Public ShowProductVariantsAs As DisplayProductVariantAs = WebExport.DisplayProductVariantAs.UseDefault
+		Public ShowProductVariants As ShowProductVariant = ShowProductVariant.UseDefault
+		Public ShowProductVariantsAs As DisplayProductVariantAs = DisplayProductVariantAs.UseDefault
 		Public SetProductVariantPictureFromProduct As Boolean = False
-		Public CategoryTextFormat As TextFormat = WebExport.TextFormat.Medium
+		Public CategoryTextFormat As TextFormat = TextFormat.Medium
 
 		' Allgemeine Variablen
 		Private m_FileNameTranslations As String = ""
@@ -392,7 +392,7 @@ Namespace Catalogs.Export
 			Dim iOffset As Integer = 1
 			' The third query is needed only for UseDefault, which checks child nodes. tbPVs stays
 			' Nothing otherwise and is used only in that case.
-			If ShowProductVariantsAs = WebExport.DisplayProductVariantAs.UseDefault Then iOffset = 2
+			If ShowProductVariantsAs = DisplayProductVariantAs.UseDefault Then iOffset = 2
 
 			Dim aTable(iOffset) As String
 
@@ -542,29 +542,29 @@ Namespace Catalogs.Export
 
 							' Gilt jetzt für alle, hat keine Auswirkung im BVC !
 							Select Case ShowProductVariants
-								Case WebExport.ShowProductVariant.UseDefault, WebExport.ShowProductVariant.Selected
+								Case ShowProductVariant.UseDefault, ShowProductVariant.Selected
 									XML.WriteElementString("SourceType", CStr(ShowProductVariant.Selected))
-								Case WebExport.ShowProductVariant.FromProductType
+								Case ShowProductVariant.FromProductType
 									XML.WriteElementString("SourceType", CStr(ShowProductVariant.FromProductType))
 									XML.WriteElementString("TypeID", CStr(iItemTypeID * -1))
-								Case WebExport.ShowProductVariant.BetweenPriceRange
+								Case ShowProductVariant.BetweenPriceRange
 									XML.WriteElementString("SourceType", CStr(ShowProductVariant.BetweenPriceRange))
 									XML.WriteElementString("PriceRangeLow", CStr(0))
 									XML.WriteElementString("PriceRangeHigh", CStr(0))
 
-								Case WebExport.ShowProductVariant.FromManufacturer
+								Case ShowProductVariant.FromManufacturer
 									XML.WriteElementString("SourceType", CStr(ShowProductVariant.FromManufacturer))
 									XML.WriteElementString("ManufacturerID", CStr(0))
-								Case WebExport.ShowProductVariant.FromVendor
+								Case ShowProductVariant.FromVendor
 									XML.WriteElementString("SourceType", CStr(ShowProductVariant.FromVendor))
 									XML.WriteElementString("VendorID", CStr(0))
-								Case WebExport.ShowProductVariant.Latest
+								Case ShowProductVariant.Latest
 									XML.WriteElementString("SourceType", CStr(ShowProductVariant.Latest))
 									XML.WriteElementString("LatestProductCount", CStr(0))
 							End Select
 
 							Select Case ShowProductVariantsAs
-								Case WebExport.DisplayProductVariantAs.UseDefault
+								Case DisplayProductVariantAs.UseDefault
 									' Find out whether this is a Grouping without any products
 									Dim bIsGroup As Boolean = False
 									' Only the first child row of this node is checked. A Grouping
@@ -583,15 +583,15 @@ Namespace Catalogs.Export
 										XML.WriteElementString("GridRows", CStr(2))
 									End If
 
-								Case WebExport.DisplayProductVariantAs.Grid
+								Case DisplayProductVariantAs.Grid
 									XML.WriteElementString("DisplayType", CStr(DisplayProductVariantAs.Grid))
 									XML.WriteElementString("GridColumns", CStr(3))
 									XML.WriteElementString("GridRows", CStr(2))
 
-								Case WebExport.DisplayProductVariantAs.List
+								Case DisplayProductVariantAs.List
 									XML.WriteElementString("DisplayType", CStr(DisplayProductVariantAs.List))
 									XML.WriteElementString("ListSize", CStr(10))
-								Case WebExport.DisplayProductVariantAs.DetailedList
+								Case DisplayProductVariantAs.DetailedList
 									XML.WriteElementString("DisplayType", CStr(DisplayProductVariantAs.DetailedList))
 									XML.WriteElementString("DetailListSize", CStr(5))
 
@@ -664,7 +664,7 @@ Namespace Catalogs.Export
 				XML.WriteElementString("DisplayName", sCaption)
 				XML.WriteElementString("DisplayOnSite", CStr(1))
 				XML.WriteElementString("DisplayToDropShipper", CStr(1))
-				XML.WriteElementString("TypeCode", CStr(WebExport.PropertyType.Text))
+				XML.WriteElementString("TypeCode", CStr(PropertyType.Text))
 
 				XML.WriteEndElement()
 
@@ -931,7 +931,7 @@ Namespace Catalogs.Export
 						XML.WriteElementString("CreationDate", Now.ToString)
 
 						Select Case ShowProductVariants
-							Case WebExport.ShowProductVariant.UseDefault, WebExport.ShowProductVariant.Selected
+							Case ShowProductVariant.UseDefault, ShowProductVariant.Selected
 								' Category Links
 								XML.WriteStartElement("CategoryLinks")
 

@@ -579,7 +579,7 @@ Namespace Reports.ActiveReport
                         PortalDBScript.AddBeginTransaction()
                         PortalDBScript.AddCommitAllTransactionsOnExecute()
 
-                        DefinitionBase.SendAsEmailAttachment(PortalDBScript, Me.ReportEngine, Me.Portal)
+                        DefinitionBase.SendAsEmailAttachment(PortalDBScript, Me.ReportEngine, Me.Portal, False)
 
                     Case "SendAllAsEmailAttachment"
                         Dim PortalDBScript As BW2Browser.Database.DBScript = Me.Portal.CreateDBScript

@@ -181,7 +181,7 @@ Public MustInherit Class DocumentBase
         ' The conversion returns the new item's ID. This form is hidden and closed before the copy
         ' opens.
         Dim newdoctype As SalesDocumentCopyConversion = New SalesDocumentCopyConversion(Application, Portal, BusinessObject.GUID, documentGuid, AccountID, ProjectId, RecalculatePrices)
-        Dim newItemID As String = newdoctype.ConvertDocuments({ID})
+        Dim newItemID As String = newdoctype.ConvertDocuments({ID}, Nothing, Nothing)
         Hide()
         Close()
         Portal.CurrentInstance.OpenItem(newItemID).Show()
@@ -426,10 +426,10 @@ Public MustInherit Class DocumentBase
 
         ' Runtime-only margin properties. CalculateAmountCovered fills them, and server updates to
         ' this document clear them.
-        Properties.Add("Runtime_CoveredAmount", BusinessPropertyDataTypeEnum.tDecimal, True)
-        Properties.Add("Runtime_CoveredAmountCC", BusinessPropertyDataTypeEnum.tDecimal, True)
-        Properties.Add("Runtime_EffectiveCoveredAmount", BusinessPropertyDataTypeEnum.tDecimal, True)
-        Properties.Add("Runtime_EffectiveCoveredAmountCC", BusinessPropertyDataTypeEnum.tDecimal, True)
+        Properties.Add("Runtime_CoveredAmount", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+        Properties.Add("Runtime_CoveredAmountCC", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+        Properties.Add("Runtime_EffectiveCoveredAmount", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+        Properties.Add("Runtime_EffectiveCoveredAmountCC", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 
         ' The account is taken from the parent only for new documents opened from a parent that is
         ' still open.

@@ -13,7 +13,7 @@ Friend Class EditPicture
         MyBase.OnCreate()
 
         Properties.Add("BackColor", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tColor)
-        AddLineSettings()
+        AddLineSettings("")
         AddAlignment()
         Properties.Add("Title", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)
         Properties.Add("Description", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString)

@@ -121,7 +121,7 @@ Public Class HoursByYear
 
                 ' The filter limits GetRowIndex to this year's rows. It is cleared before rows are
                 ' added, so the new rows go to the full table.
-                TableDetail.Filters.Add(ColYearIndex, FilterOperator.Equals, year)
+                TableDetail.Filters.Add(ColYearIndex, FilterOperator.equal, year)
                 TableDetail.Filters.Filter()
 
                 Dim iter As System.Collections.IEnumerator = Me.m_Months.Keys.GetEnumerator
