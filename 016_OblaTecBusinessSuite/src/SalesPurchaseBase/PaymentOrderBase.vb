@@ -390,8 +390,8 @@ AND {5}PaymentOrderItem_Status IN (
 
 				' The first query needs an upload in a state that still expects a report. The
 				' second query must find no existing status report request.
-				Dim sWhereClausePart1 = " AND EbicsTransaction_Type = " & EbicsTransactionType.Upload & " AND EbicsTransaction_Status_Dimension_ID IN (" & Constants.Finance.Dimensions.EbicsTransactionStatusSent.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusFinishedWithoutStatusReport.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusPendingForStatusReport.Id & ")"
-				Dim sWhereClausePart2 = " AND EbicsTransaction_Type = " & EbicsTransactionType.Pain002Request
+				Dim sWhereClausePart1 = " AND EbicsTransaction_Type = " & Nortavex.Connectivity.Ebics.EbicsTransactionType.Pain001 & " AND EbicsTransaction_Status_Dimension_ID IN (" & Constants.Finance.Dimensions.EbicsTransactionStatusSent.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusFinishedWithoutStatusReport.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusPendingForStatusReport.Id & ")"
+				Dim sWhereClausePart2 = " AND EbicsTransaction_Type = " & Nortavex.Connectivity.Ebics.EbicsTransactionType.Pain002
 				Dim sSql = "SELECT EbicsTransaction_Id, EbicsTransaction_Identifier, EbicsTransaction_ExternalConnector_Id " & " FROM terpEbicsTransactions " & " WHERE EbicsTransaction_PaymentOrder_ID=" & nPaymentOrderId
 				Dim sManySql() As String = New String() {sSql & sWhereClausePart1, sSql & sWhereClausePart2}
 

@@ -45,9 +45,9 @@ FROM terpDunningsCompanies"
             Dim results = Portal.GetTables(queries)
 
             ' CLng and CBool throw on DBNull, so these columns must never be null.
-            Dim settings = GetTableRows(results(0)).Select(Function(r) New DunningSettings(CLng(r.Item("Dunning_ID")), CBool(r.Item("Dunning_NeverDun")), CLng(r.Item("Dunning_FinancialAccount_ID")), CLng(r.Item("Dunning_TaxCode_ID")))).ToList
+            Dim settings = DataTableProviderHelper.GetTableRows(results(0)).Select(Function(r) New DunningSettings(CLng(r.Item("Dunning_ID")), CBool(r.Item("Dunning_NeverDun")), CLng(r.Item("Dunning_FinancialAccount_ID")), CLng(r.Item("Dunning_TaxCode_ID")))).ToList
 
-            Dim levels = GetTableRows(results(1)).Select(Function(r)
+            Dim levels = DataTableProviderHelper.GetTableRows(results(1)).Select(Function(r)
                                                              Dim level As New DunningLevel(CLng(r.Item("SalesReminder_ID")), CInt(r.Item("SalesReminder_Order")), CInt(r.Item("SalesReminder_Days")))
 
                                                              ' The texts come from columns
@@ -67,13 +67,13 @@ FROM terpDunningsCompanies"
 
             ' Fees are grouped by level ID. A level without fee rows gets an empty sequence from
             ' the lookup, not an error.
-            Dim fees = GetTableRows(results(2)).Select(Function(r) New With {.LevelId = CLng(r.Item("SalesReminderFee_SalesReminder_ID")), .Amount = CDec(r.Item("SalesReminderFee_Amount")), .CurrencyId = CLng(r.Item("SalesReminderFee_Currency_ID"))}).
+            Dim fees = DataTableProviderHelper.GetTableRows(results(2)).Select(Function(r) New With {.LevelId = CLng(r.Item("SalesReminderFee_SalesReminder_ID")), .Amount = CDec(r.Item("SalesReminderFee_Amount")), .CurrencyId = CLng(r.Item("SalesReminderFee_Currency_ID"))}).
                 ToLookup(Function(x) x.LevelId, Function(x) New Nortavex.Business.CurrencyAmount(x.Amount, x.CurrencyId))
 
-            Dim tresholds = GetTableRows(results(3)).Select(Function(r) New With {.SettingId = CLng(r.Item("DunningAmount_Dunning_ID")), .Amount = CDec(r.Item("DunningAmount_Amount")), .CurrencyId = CLng(r.Item("DunningAmount_Currency_ID"))}).
+            Dim tresholds = DataTableProviderHelper.GetTableRows(results(3)).Select(Function(r) New With {.SettingId = CLng(r.Item("DunningAmount_Dunning_ID")), .Amount = CDec(r.Item("DunningAmount_Amount")), .CurrencyId = CLng(r.Item("DunningAmount_Currency_ID"))}).
                 ToLookup(Function(x) x.SettingId, Function(x) New Nortavex.Business.CurrencyAmount(x.Amount, x.CurrencyId))
 
-            Dim accounting = GetTableRows(results(4)).Select(Function(r) New With {.SettingId = CLng(r.Item("DunningCompany_Dunning_ID")), .CompanyId = CLng(r.Item("DunningCompany_Company_ID")), .FinancialAccountId = CLng(r.Item("DunningCompany_FinancialAccount_ID")), .TaxcodId = CLng(r.Item("DunningCompany_Taxcode_ID"))}).
+            Dim accounting = DataTableProviderHelper.GetTableRows(results(4)).Select(Function(r) New With {.SettingId = CLng(r.Item("DunningCompany_Dunning_ID")), .CompanyId = CLng(r.Item("DunningCompany_Company_ID")), .FinancialAccountId = CLng(r.Item("DunningCompany_FinancialAccount_ID")), .TaxcodId = CLng(r.Item("DunningCompany_Taxcode_ID"))}).
                ToLookup(Function(x) x.SettingId, Function(x) New DunningAccountingInformation(x.CompanyId, x.FinancialAccountId, x.TaxcodId))
 
             ' The lookups are materialized, so the level instances that receive fees here are the

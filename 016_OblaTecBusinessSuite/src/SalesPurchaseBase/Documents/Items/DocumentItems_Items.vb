@@ -296,7 +296,7 @@ Namespace SalesPurchaseBase.Documents.Items
 					DocumentBase.RefreshAmounts(dbs, m_Prefix, sParentDocID)
 				End If
 
-				Portal.PostServerEvent(dbs, ServerEvents.COMPARED, sParentDocID, "")
+				Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, sParentDocID, "")
 			End If
 
 			' When in multicompany environment, ensure that no cross-company item are attached to the parent document
