@@ -124,7 +124,7 @@ Public Class ActivityBase
             DeleteInfo.AdditionalDBScript.AddSelect("HCE",
                 "SELECT Activity_Item_ID FROM terpActivities WHERE Activity_ID=" & ItemID &
                 " AND Activity_ProjectAccount_ID IS NOT NULL")
-            DeleteInfo.AdditionalDBScript.AddIf(BW2Global.DBCondition.ISTRUE, "HCE")
+            DeleteInfo.AdditionalDBScript.AddIf(BW2Global.DBCondition.NonEmpty, "HCE")
             BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript,
                 BW2Global.ServerEventEnum.UpdateEvent, "[{ResultSet.HCE.Activity_Item_ID}]")
             DeleteInfo.AdditionalDBScript.AddEndIf()
@@ -134,7 +134,7 @@ Public Class ActivityBase
                 DeleteInfo.DeleteLater(ItemID, BOI.ID)
                 DeleteToRecycleBin(ItemID, BOI.ID, BOI.Portal.User.ID, DeleteInfo.AdditionalDBScript)
             Else
-                Dim tmp As String = Guid.NewGuid.ToString()
+                Dim tmp As String = System.Guid.NewGuid.ToString()
                 Dim piclibguid As Int64 = DeleteInfo.Portal.GetItemIDbyGUID("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8")
                 DeleteInfo.BeforeDeleteDBScript.AddSelect("InlinePics_" & tmp,
                     "SELECT Activity_EmbeddedPictures_Document_ID FROM terpActivities WHERE Activity_ID=" & ItemID &
@@ -195,7 +195,7 @@ Public Class ActivityBase
 
         Dim se As New BW2Browser.ServerEventInfo(BW2Global.ServerEventEnum.DeleteEvent, itemId, itemBoid, userId, Int64.MaxValue, String.Empty, String.Empty)
         se.DataDictionary = GetItemAssignmentEventDetailsOnDelete(dbs.Portal, itemId, itemBoid)
-        dbs.Portal.PostServerEvent(dbs, se, TargetType.Group)
+        dbs.Portal.PostServerEvent(dbs, se, TargetType.All)
     End Sub
 
     Protected Overrides Sub OnLayout()
@@ -212,7 +212,7 @@ Public Class ActivityBase
 #Region "Pictures storage"
 
     Public Shared Function LoadPictureAttachment(docId As Int64) As Dictionary(Of String, Byte())
-        Dim attachment As DocumentBase = Nothing
+        Dim attachment As Documents.DocumentBase = Nothing
         Dim attachmentStream As IO.MemoryStream = Nothing
         Try
             attachment = Portal.CurrentInstance.OpenItem(docId, BusinessItem.OpenStyle.OpenReadOnly)
@@ -229,7 +229,7 @@ Public Class ActivityBase
 
     Public Shared Function SavePictureAttachment(dbs As DBScript, pictures As Dictionary(Of String, Byte())) As String
         Dim picStream As System.IO.Stream = Nothing
-        Dim pic As DocumentBase = Nothing
+        Dim pic As Documents.DocumentBase = Nothing
         Try
             pic = dbs.Portal.CreateItem("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8", True)
             'Using serialization, we save a structure of more than one picture as document

@@ -1969,7 +1969,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             Then _
                 Exit Sub
         Try
-            Dim salutation As String = GetLetterSalutation(Not IsActivityFromTeamEmailAddress(), SalutationType.HTML, 0L)
+            Dim salutation As String = GetLetterSalutation(Not IsActivityFromTeamEmailAddress(), SalutationType.Email, 0L)
             If String.IsNullOrEmpty(salutation) _
                 Then _
                     Exit Sub
@@ -2174,7 +2174,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
 
                 Dim placeHolderText = Constants.Activities.Registry.SalutationPlaceholder.Value
                 If Not String.IsNullOrEmpty(placeHolderText) Then
-                    Dim salutation As String = GetLetterSalutation(True, SalutationType.HTML, 0L)
+                    Dim salutation As String = GetLetterSalutation(True, SalutationType.Email, 0L)
                     remarks = FormattedTextConverter.MergeHtmlContentAfterText(
                         New String() {remarks, html}, New String() {salutation, placeHolderText}, mergeOptions, Nothing)
                 Else
@@ -2499,9 +2499,9 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
 
         Select Case mailType
             Case EmailBase.Type.Forward
-                StringFunctions.AddPrefix(newEmail.Properties("Activity_Subject"), CStr(Properties("Activity_Subject").Value), "FW")
+                Common.StringFunctions.AddPrefix(newEmail.Properties("Activity_Subject"), CStr(Properties("Activity_Subject").Value), "FW")
             Case EmailBase.Type.Reply, EmailBase.Type.ReplyAll
-                StringFunctions.AddPrefix(newEmail.Properties("Activity_Subject"), CStr(Properties("Activity_Subject").Value), "RE")
+                Common.StringFunctions.AddPrefix(newEmail.Properties("Activity_Subject"), CStr(Properties("Activity_Subject").Value), "RE")
         End Select
         ResetFrom(newEmail, GetMailHeaderTo())
         tsConnectivityMail.Verbose($"CreateNewMail from [{newEmail.Properties("Activity_From").Value}], senders [{newEmail.Properties("Activity_From").ListItems}]")
@@ -2618,7 +2618,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             Then _
                 newEmail.Properties("Activity_Activity_ID").Value = Properties("Activity_Activity_ID").Value
         newEmail.Properties("Activity_Private_Dimension_ID").Value = Properties("Activity_Private_Dimension_ID").Value
-        newEmail.Properties("Activity_TID").Value = StringFunctions.RemovePrefixes(Portal, CStr(Properties("Activity_TID").Value))
+        newEmail.Properties("Activity_TID").Value = Common.StringFunctions.RemovePrefixes(Portal, CStr(Properties("Activity_TID").Value))
         Return newEmail
     End Function
 
@@ -3538,7 +3538,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             Dim jobParams As New Specialized.NameValueCollection
             jobParams("ItemID") = CStr(ID)
             jobParams("Action") = "import"
-            JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", System.Guid.NewGuid().ToString(), jobParams, 0L, "")
+            OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", System.Guid.NewGuid().ToString(), jobParams, 0L, "")
             dbs.Execute()
         End Using
     End Sub

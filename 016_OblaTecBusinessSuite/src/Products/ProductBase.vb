@@ -731,7 +731,7 @@ Where ProductVariantDisposition_ProductVariant_ID = {ID}
     End Sub
 
     Private Sub RemoveItems(itemUniqueIds As List(Of ItemUniqueId), deleteInfo As BW2Browser.DeleteInfo)
-        For Each uniqueId In itemUniqueIds
+        For Each uniqueId As ItemUniqueId In itemUniqueIds
             deleteInfo.DeleteItem(uniqueId)
         Next
     End Sub
@@ -1073,7 +1073,7 @@ UNION
 
         Dim priceMigrationService As PriceMigration.IPriceMigrationService = Nortavex.ContainerFactory.GetItem(Of PriceMigration.IPriceMigrationService)()
 
-        For Each uniqueId In aci.RelatedItemUniqueIdRange
+        For Each uniqueId As Nortavex.ObjectModel.ItemUniqueId In aci.RelatedItemUniqueIdRange
             ' Items of the variant product object are skipped. Only the other selected items are
             ' migrated.
             If uniqueId.Boid <> Nortavex.Business.Constants.Products.Objects.VariantProduct.Id Then
@@ -1091,7 +1091,7 @@ UNION
 
         Dim priceMigrationService As PriceMigration.IPriceMigrationService = Nortavex.ContainerFactory.GetItem(Of PriceMigration.IPriceMigrationService)()
 
-        For Each uniqueId In aci.RelatedItemUniqueIdRange
+        For Each uniqueId As Nortavex.ObjectModel.ItemUniqueId In aci.RelatedItemUniqueIdRange
             If uniqueId.Boid <> Nortavex.Business.Constants.Products.Objects.VariantProduct.Id Then
                 priceMigrationService.MigratePurchasePrice(uniqueId.Id)
             End If
@@ -1283,7 +1283,7 @@ UNION
         If ColName.Length > s.Length Then
             Dim tab As Table = TG.InnerTable
             Dim v As Object = CEA.EditProperty.Value
-            Dim col As BW2Browser.Tools.Column = tab.Columns(CEA.ColumnIndex)
+            Dim col As BW2Browser.Tools.Column = tab.Columns.Column(CEA.ColumnIndex)
             ColName = ColName.Substring(s.Length)
 
             For Each i In Attribs.Keys
@@ -1477,7 +1477,7 @@ WHERE
         Try
             Dim tg As Controls.TreeGrid = Host.Control(TGName)
             For i1 As Integer = 0 To tg.InnerTable.Columns.Count - 1
-                Dim col As BW2Browser.Tools.Column = tg.InnerTable.Columns(i1)
+                Dim col As BW2Browser.Tools.Column = tg.InnerTable.Columns.Column(i1)
                 ' Both ID and BOID columns are searched for the item ID.
                 If col.DataType = BW2Global.DataTypeEnum.tLong OrElse col.DataType = BW2Global.DataTypeEnum.tLong Then
                     If tg.InnerTable.GetRowIndex(ItemID, col.Name) >= 0 Then
@@ -1581,10 +1581,10 @@ WHERE
 
     Protected Overridable Sub OnAddProductVariantsRules(TG As Controls.TreeGrid)
         TG.Rules.Clear()
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusToDate"), Controls.TreeGridRules.RuleOperator.IsGreaterThanOrEquals, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusFromDate"), Controls.TreeGridRules.RuleOperator.IsLessThanOrEquals, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Is, "[{GetItemIDByGUID(81dfb0c7-6e89-4afc-9f7c-fe6e4dd0f15a)}]",,, Drawing.Color.Green)
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Is, "[{GetItemIDByGUID(57b25a8a-8b2c-497d-8fe1-fcc88fdf4552)}]",,, Drawing.Color.Blue)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusToDate"), Controls.TreeGridRules.RuleOperator.BiggerEqual, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusFromDate"), Controls.TreeGridRules.RuleOperator.SmallerEqual, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Equal, "[{GetItemIDByGUID(81dfb0c7-6e89-4afc-9f7c-fe6e4dd0f15a)}]",,, Drawing.Color.Green)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Equal, "[{GetItemIDByGUID(57b25a8a-8b2c-497d-8fe1-fcc88fdf4552)}]",,, Drawing.Color.Blue)
         TG.Rules.TranslateValues()
     End Sub
 
@@ -1721,7 +1721,7 @@ WHERE
 
     Protected Overridable Sub OnAddGenProductInfoRules(TG As Controls.TreeGrid)
         TG.Rules.Clear()
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ItemAdditional_Status_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Is, "[{GetItemIDByGUID(b0548d35-3a4f-44a7-a2e0-8280d189774f)}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ItemAdditional_Status_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Equal, "[{GetItemIDByGUID(b0548d35-3a4f-44a7-a2e0-8280d189774f)}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
         TG.Rules.TranslateValues()
     End Sub
 

@@ -176,7 +176,7 @@ Namespace SalesPurchaseBase
 			' server's current time.
 			If Me.Properties("PaymentOrder_Status_Dimension_ID").HasChanged = True Then
 				If StatusId = Nortavex.Business.Constants.Purchase.Dimensions.DocumentStatusReleased.ID Then
-					dbs.AddIf(DBCondition.IsNotNull, "SELECT BankAccount_Ebics_ExternalConnector_ID FROM terpBankAccounts WHERE BankAccount_ID=" & CLng(Properties("PaymentOrder_BankAccount_ID").Value))
+					dbs.AddIf(DBCondition.NonEmpty, "SELECT BankAccount_Ebics_ExternalConnector_ID FROM terpBankAccounts WHERE BankAccount_ID=" & CLng(Properties("PaymentOrder_BankAccount_ID").Value))
 					dbs.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_ScheduledDate = DATEADD(SECOND, 15, GETDATE()) FROM terpJobEngineEntries WHERE JobEngineEntry_ProcessorCommand_ID IS NULL AND JobEngineEntry_ProcessorJob_ID=" & Nortavex.Business.Constants.Connectivity.Objects.JobDefinitionEbicsSendOrder.Id)
 					dbs.AddEndIf()
 				End If
@@ -269,7 +269,7 @@ AND {5}PaymentOrderItem_Status IN (
 			ofd.Filter = "XML files (*.xml)|*.xml"
 			ofd.Multiselect = False
 
-			If ofd.ShowDialog = DialogResult.OK Then
+			If ofd.ShowDialog = System.Windows.Forms.DialogResult.OK Then
 				Dim result As String = ProcessPain002(File.ReadAllText(ofd.FileName), aci.GetCallingBusinessItem(False).Portal)
 				aci.GetCallingBusinessItem(False).ShowInformation(Of IInteractive)(result, "Prime", False, Nothing)
 			End If
@@ -295,7 +295,7 @@ AND {5}PaymentOrderItem_Status IN (
 								' during confirmation. An exception leaves the restriction as the
 								' base class set it.
 								If Me.ReadOnly Then
-									cea.Argument("Restriction") = Infos.ActionInfo.ActionRestrictionStyle.Disabled
+									cea.Argument("Restriction") = Infos.ActionInfo.ActionRestrictionStyle.Disable
 									cea.Handled = True
 								End If
 							Catch
@@ -390,8 +390,8 @@ AND {5}PaymentOrderItem_Status IN (
 
 				' The first query needs an upload in a state that still expects a report. The
 				' second query must find no existing status report request.
-				Dim sWhereClausePart1 = " AND EbicsTransaction_Type = " & EbicsTransactionType.Upload & " AND EbicsTransaction_Status_Dimension_ID IN (" & Constants.Finance.Dimensions.EbicsTransactionStatusSent.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusFinishedWithoutStatusReport.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusPendingForStatusReport.Id & ")"
-				Dim sWhereClausePart2 = " AND EbicsTransaction_Type = " & EbicsTransactionType.Pain002Request
+				Dim sWhereClausePart1 = " AND EbicsTransaction_Type = " & Nortavex.Connectivity.Ebics.EbicsTransactionType.Pain001 & " AND EbicsTransaction_Status_Dimension_ID IN (" & Constants.Finance.Dimensions.EbicsTransactionStatusSent.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusFinishedWithoutStatusReport.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusPendingForStatusReport.Id & ")"
+				Dim sWhereClausePart2 = " AND EbicsTransaction_Type = " & Nortavex.Connectivity.Ebics.EbicsTransactionType.Pain002
 				Dim sSql = "SELECT EbicsTransaction_Id, EbicsTransaction_Identifier, EbicsTransaction_ExternalConnector_Id " & " FROM terpEbicsTransactions " & " WHERE EbicsTransaction_PaymentOrder_ID=" & nPaymentOrderId
 				Dim sManySql() As String = New String() {sSql & sWhereClausePart1, sSql & sWhereClausePart2}
 
