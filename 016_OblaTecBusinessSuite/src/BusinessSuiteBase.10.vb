@@ -421,7 +421,7 @@ Partial Public Class BusinessSuiteBase
 
         ' Handlers are chosen per table and column by the BOGuid of the target item, not of
         ' this item.
-        Dim lNewGuid As Nortavex.Business.Common.BOGuid = Portal.GetItemBOGUID(NewItemID)
+        Dim lNewGuid As String = Portal.GetItemBOGUID(NewItemID)
 
         Using lDBScript As OblaTec.BW2Browser.Database.DBScript = Portal.CreateDBScript()
             ' All UPDATEs and handler commands go into one script with a single transaction,
