@@ -312,7 +312,7 @@ Partial Public Class BusinessItem
 
 
   ''' <param name="ButtonResult">Misc. Rückgabeinformation für "Ok", "Cancel", "None".</param>
-  Public Function Browse(ByVal ObjectGUID As String, ByVal InValue As String, ByVal Format As String, ByVal ValidationRuleSQL As String, Optional ByRef ButtonResult As MessageBoxButton = MessageBoxButton.OK) As Long
+  Public Function Browse(ByVal ObjectGUID As String, ByVal InValue As String, Optional ByVal Format As String = "", Optional ByVal ValidationRuleSQL As String = "", Optional ByRef ButtonResult As MessageBoxButton = MessageBoxButton.OK) As Long
 
     Return Browse("", ObjectGUID, InValue, Format, ValidationRuleSQL, ButtonResult)
   End Function
@@ -517,8 +517,8 @@ Partial Public Class BusinessItem
     Return context.Button <> MessageBoxButton.Cancel
   End Function
 
-  Public Function Browse(ByVal ObjectGUID As String, ByVal InValue As Long, ByVal ValidationRuleSQL As String, ByVal ValidationRuleTable As String, Optional ByRef ButtonResult As MessageBoxButton = MessageBoxButton.OK) As Long
-    Return Browse("", ObjectGUID, InValue, ValidationRuleSQL, ValidationRuleTable, ButtonResult)
+  Public Function Browse(ByVal ObjectGUID As String, Optional ByVal InValue As Long = 0, Optional ByVal Filter As String = "", Optional ByVal ValidationRuleTable As String = "", Optional ByRef ButtonResult As MessageBoxButton = MessageBoxButton.OK) As Long
+    Return Browse("", ObjectGUID, InValue, Filter, ValidationRuleTable, ButtonResult)
   End Function
   Public Function Browse(
       CurrentCaptionAddition As String,

@@ -81,7 +81,7 @@ Namespace Tools
             Return a
         End Function
 
-        Public Overloads Function Add(ByVal Key As String, ByVal CaptionKey As String, ByVal PictureID As String, Optional ByVal ToolTipTextKey As String = "") As MenuItem
+        Public Overloads Function Add(ByVal Key As String, ByVal CaptionKey As String, Optional ByVal PictureID As String = "", Optional ByVal ToolTipTextKey As String = "") As MenuItem
             If Me.m_Nodes.KeyExists(Key) Then
                 Throw New Exception("Key already exists !")
             Else
@@ -94,7 +94,7 @@ Namespace Tools
             End If
         End Function
 
-        Public Function AddInfoMenuItem(ByVal Key As String, ByVal CaptionKey As String, ByVal PictureID As String, Optional ByVal ToolTipTextKey As String = "") As InfoMenuItem
+        Public Function AddInfoMenuItem(ByVal Key As String, ByVal CaptionKey As String, Optional ByVal PictureID As String = "", Optional ByVal ToolTipTextKey As String = "") As InfoMenuItem
             If Me.m_Nodes.KeyExists(Key) Then
                 Throw New Exception("Key already exists !")
             Else

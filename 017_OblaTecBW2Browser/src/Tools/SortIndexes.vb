@@ -6,14 +6,14 @@ Namespace Tools
             m_Table = Table
         End Sub
 
-        Public Sub Add(ByVal ColumnName As String, ByVal Descending As Boolean, Optional ByVal SortByDatatype As SortAsDataTypes = SortAsDataTypes.asNormal)
+        Public Sub Add(ByVal ColumnName As String, Optional ByVal Descending As Boolean = False, Optional ByVal SortByDatatype As SortAsDataTypes = SortAsDataTypes.asNormal)
             ' The Columns default property serves as an existence test, so an unknown name throws
             ' before the index lookup.
             If Not m_Table.Columns(ColumnName) Then Throw New ArgumentException("invalid columnname")
             Add(m_Table.Columns.Column(ColumnName).Index, Descending, SortByDatatype)
         End Sub
 
-        Public Sub Add(ByVal ColumnIndex As Integer, ByVal Descending As Boolean, Optional ByVal SortByDatatype As SortAsDataTypes = SortAsDataTypes.asNormal)
+        Public Sub Add(ByVal ColumnIndex As Integer, Optional ByVal Descending As Boolean = False, Optional ByVal SortByDatatype As SortAsDataTypes = SortAsDataTypes.asNormal)
             If ColumnIndex < 0 OrElse ColumnIndex > m_Table.Columns.Count - 1 Then Throw New ArgumentException("index out of range")
             With m_Table.m_T
                 ' SortFields must not be Nothing here, in Count or in Exists; Clear leaves an
