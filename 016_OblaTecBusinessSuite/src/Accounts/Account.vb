@@ -565,7 +565,7 @@ Namespace Accounts
 				Dim warning As New LocalizableMessage("AccountActiveCampaignTargets", "Account(s) [{accounts}] has active campaign subscriptions. Are you sure you want deactivate them?")
 				warning.SetString("accounts", String.Join(",", t.GetTableRows().Select(Function(r) bo.Portal.Cache.GetItemTextMedium(r.AsInt64("CampaignTarget_Account_ID")))))
 				' No is the default answer. Declining leaves every selected account unchanged.
-				Dim result = bo.Ask(YesNoResult.No, LocalizableMessageTranslator.Translate(warning), "Prime", False, Nothing, Nothing)
+				Dim result = bo.Ask(Of OblaTec.BW2Browser.IInteractive)(YesNoResult.No, LocalizableMessageTranslator.Translate(warning), "Prime", False, Nothing, Nothing)
 				If result = YesNoResult.No Then
 					Exit Sub
 				End If

@@ -27,7 +27,7 @@ WHERE DocumentLink_Document_ID = {documentId} AND Item_BOID = {Nortavex.Business
 
 			' The result is True only when the user answers No, which is also the preselected
 			' answer.
-			If callingObject.Ask(YesNoResult.No, LocalizableMessageTranslator.Translate(m), "Prime", True, Nothing, Nothing) <> YesNoResult.No Then
+			If callingObject.Ask(Of OblaTec.BW2Browser.IInteractive)(YesNoResult.No, LocalizableMessageTranslator.Translate(m), "Prime", True, Nothing, Nothing) <> YesNoResult.No Then
 				Return False
 			End If
 			Return True
@@ -44,7 +44,7 @@ WHERE DocumentLink_Document_ID = {documentId} AND Item_BOID = {Nortavex.Business
 				Return True
 			End If
 
-			Return portal.Application.StartItem.Ask(OkCancelResult.Ok, "DocumentIsAvailableInWebDocumentLinkAccountChangeConfirmation", "Prime", False, Nothing, Nothing) = OkCancelResult.Ok
+			Return portal.Application.StartItem.Ask(Of OblaTec.BW2Browser.IInteractive)(OkCancelResult.Ok, "DocumentIsAvailableInWebDocumentLinkAccountChangeConfirmation", "Prime", False, Nothing, Nothing) = OkCancelResult.Ok
 		End Function
 
 		Public Shared Function GetDocumentLinkCreateConfirmation(portal As Portal, linkDocumentId As Long, linkItemBoid As Long) As Boolean
@@ -66,7 +66,7 @@ WHERE Document_ID = {linkDocumentId}"
 				Return True
 			End If
 
-			Return portal.Application.StartItem.Ask(OkCancelResult.Ok, "DocumentIsAvailableInWebDocumentLinkAccountChangeConfirmation", "Prime", False, Nothing, Nothing) = OkCancelResult.Ok
+			Return portal.Application.StartItem.Ask(Of OblaTec.BW2Browser.IInteractive)(OkCancelResult.Ok, "DocumentIsAvailableInWebDocumentLinkAccountChangeConfirmation", "Prime", False, Nothing, Nothing) = OkCancelResult.Ok
 		End Function
 	End Class
 

@@ -16,7 +16,7 @@ Namespace Financials
 			    ' The question is asked through the calling item, or through the application's
 			    ' start item when there is none.
 			    Dim owner As IInteractive = If(DeleteInfo.GetCallingBusinessItem(), DeleteInfo.Portal.Application.StartItem)
-				If owner.Ask(OkCancelResult.Cancel, "VATAccountingWitheVATDeleteConfirmation", "Prime") <> OkCancelResult.OK Then
+				If owner.Ask(Of OblaTec.BW2Browser.IInteractive)(OkCancelResult.Cancel, "VATAccountingWitheVATDeleteConfirmation", "Prime") <> OkCancelResult.OK Then
 					Throw New BW2CancelledByUserException
 				End If
 			End If

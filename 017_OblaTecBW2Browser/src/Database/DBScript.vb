@@ -127,7 +127,7 @@ Namespace Database
         ''' </summary>
         ''' <param name="mark"></param>
         ''' <remarks></remarks>
-        Public Sub AddMark(ByVal mark As Object)
+        Public Sub AddMark(Optional ByVal mark As Object = Nothing)
             ' The index written into the M command is marks.Count before the Add, so it matches
             ' the mark's position in marks. The first mark is "0", the second "1".
             AddCommand(New StringCommand("M", marks.Count))
@@ -144,7 +144,7 @@ Namespace Database
         ''' ENDIF may follow an ELSE.
         ''' </summary>
         Private conditions As New ArrayList
-        Public Sub AddIf(ByVal condition As DBCondition, ByVal key As String)
+        Public Sub AddIf(Optional ByVal condition As DBCondition = DBCondition.NonEmpty, Optional ByVal key As String = "")
             conditions.Add(1)
             AddCommand(New StringCommand("IF", CByte(condition).ToString, key))
         End Sub

@@ -1245,6 +1245,15 @@ Partial Public Class Table
         End If
     End Sub
 
+    ''' <summary>
+    ''' The value converted to T; an empty value (Nothing or DBNull) gives T's default.
+    ''' </summary>
+    Public Function GetValue(Of T)(ByVal RowIndex As Integer, ByVal ColumnName As String) As T
+        Dim value As Object = GetValue(RowIndex, ColumnName)
+        If value Is Nothing OrElse TypeOf value Is DBNull Then Return Nothing
+        Return CType(Convert.ChangeType(value, GetType(T), Globalization.CultureInfo.InvariantCulture), T)
+    End Function
+
     Public Function GetValue(ByVal RowIndex As Integer, ByVal ColumnName As String) As Object
         Dim col As Column
         col = Me.m_Columns.Column(ColumnName)

@@ -9,7 +9,7 @@ Namespace Tools
 Public Class ListItems
     Implements ICloneable, IDisposable
 
-    Public Sub New(ByVal multiLanguage As Boolean)
+    Public Sub New(Optional ByVal multiLanguage As Boolean = False)
         m_MultiLanguage = multiLanguage
     End Sub
 

@@ -201,7 +201,7 @@ Public MustInherit Class DocumentBase
             Return
         End If
         If item.Portal.Application.Interactive Then
-            If item.Ask(OkCancelResult.Ok, "ExplanationUndoSalesClearingPayment", "ClearingPayment") = OkCancelResult.Cancel Then
+            If item.Ask(Of OblaTec.BW2Browser.IInteractive)(OkCancelResult.Ok, "ExplanationUndoSalesClearingPayment", "ClearingPayment") = OkCancelResult.Cancel Then
                 Return
             End If
         End If
@@ -210,7 +210,7 @@ Public MustInherit Class DocumentBase
         Dim service As Nortavex.Business.Finance.Clearing.IDebtorClearingService = Nortavex.ContainerFactory.GetItem(Of Nortavex.Business.Finance.Clearing.IDebtorClearingService)()
         If item.Portal.Application.Interactive Then
             If service.GetUndoClearingPaymentHasDocumentsToDelete(items) Then
-                If item.Ask(OkCancelResult.Ok, "TransferredDocumentsUndoClearingPaymentWarning", "ClearingPayment") = OkCancelResult.Cancel Then
+                If item.Ask(Of OblaTec.BW2Browser.IInteractive)(OkCancelResult.Ok, "TransferredDocumentsUndoClearingPaymentWarning", "ClearingPayment") = OkCancelResult.Cancel Then
                     Return
                 End If
             End If
