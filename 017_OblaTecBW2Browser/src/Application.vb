@@ -191,7 +191,7 @@ Partial Public Class Application
     ''' synchronously on the caller's thread. On Error Resume Next swallows errors and returns
     ''' Nothing.
     ''' </summary>
-    Public Function Invoke(func As [Delegate], args() As Object) As Object
+    Public Function Invoke(func As [Delegate], Optional args() As Object = Nothing) As Object
         On Error Resume Next
         Dim controlForm As Form = Nothing
         If Interactive Then

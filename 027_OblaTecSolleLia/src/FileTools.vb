@@ -11,7 +11,7 @@ Public NotInheritable Class FileTools
     ''' Makes sure the folder exists: with IsFileName the folder the file goes into, otherwise the
     ''' path itself. Missing folders are created, with their parents.
     ''' </summary>
-    Public Shared Sub AssertPathExists(ByVal Path As String, ByVal IsFileName As Boolean)
+    Public Shared Sub AssertPathExists(ByVal Path As String, Optional ByVal IsFileName As Boolean = False)
         If String.IsNullOrEmpty(Path) Then Return
         Dim folder As String = If(IsFileName, IO.Path.GetDirectoryName(Path), Path)
         If Not String.IsNullOrEmpty(folder) AndAlso Not IO.Directory.Exists(folder) Then

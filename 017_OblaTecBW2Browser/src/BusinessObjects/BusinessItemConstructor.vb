@@ -266,7 +266,7 @@ Namespace BusinessObjects
         Return True
       End Get
     End Property
-    Public Sub New(msg As String, Optional base As Exception = Nothing)
+    Public Sub New(Optional msg As String = Nothing, Optional base As Exception = Nothing)
       MyBase.New(msg, base)
     End Sub
   End Class
@@ -300,7 +300,7 @@ Namespace BusinessObjects
   End Class
 
   Public Class BW2CancelledByUserException : Inherits BW2CancelledException
-    Public Sub New(msg As String, Optional base As Exception = Nothing)
+    Public Sub New(Optional msg As String = Nothing, Optional base As Exception = Nothing)
       MyBase.New(msg, base)
     End Sub
   End Class
