@@ -308,7 +308,7 @@ Partial Public Class BusinessSuiteBase
                     Next
                 Finally
                     ' The related items are closed even if filling their properties throws.
-                    di.BItem.Portal.CloseItems(lbis, Nothing)
+                    di.BItem.Portal.CloseItems(lbis, pi:=Nothing)
                 End Try
             End If
 

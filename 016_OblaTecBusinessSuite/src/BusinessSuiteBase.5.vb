@@ -27,7 +27,7 @@ Partial Public Class BusinessSuiteBase
         If dummy <> MessageBoxButton.Cancel AndAlso ids.Length > 0 Then
             ' Existing links are read once, before the loop. Ids that already have a link row
             ' are skipped, and existing links are left unchanged.
-            Dim t As Table = Me.Portal.GetTable(sql:="SELECT DocumentLink_Document_ID FROM terpDocumentsLinks WHERE DocumentLink_Item_ID=" & Me.ID)
+            Dim t As Table = Me.Portal.GetTable("SELECT DocumentLink_Document_ID FROM terpDocumentsLinks WHERE DocumentLink_Item_ID=" & Me.ID)
             Dim documentLinkBOID As Long = Me.Portal.GetItemIDbyGUID(Nortavex.Business.Constants.DocumentManagement.Objects.DocumentLink.Guid)
 
             Using dbscript As OblaTec.BW2Browser.Database.DBScript = Me.Portal.CreateDBScript
@@ -92,7 +92,7 @@ Partial Public Class BusinessSuiteBase
         If Me.ID = 0 Then Return
         ' Only attachment documents that are not yet archived and are linked to this item are
         ' picked up.
-        Dim t As OblaTec.BW2Browser.Tools.Table = Me.Portal.GetTable(sql:="SELECT Document_ID FROM terpDocuments WHERE Document_IsArchived = 0 AND Document_IsAttachment = 1 AND EXISTS (SELECT 1 FROM terpDocumentsLinks WHERE DocumentLink_Document_ID = Document_ID AND DocumentLink_Item_ID = " & Me.ID & ")")
+        Dim t As OblaTec.BW2Browser.Tools.Table = Me.Portal.GetTable("SELECT Document_ID FROM terpDocuments WHERE Document_IsArchived = 0 AND Document_IsAttachment = 1 AND EXISTS (SELECT 1 FROM terpDocumentsLinks WHERE DocumentLink_Document_ID = Document_ID AND DocumentLink_Item_ID = " & Me.ID & ")")
         If t.RowCount = 0 Then Return
         Dim documentIDs As New List(Of Long)
         For i = 0 To t.RowCount - 1

@@ -136,7 +136,7 @@ Public Class OverviewSalesOrdersDispatch
                 ' then skipped and Finally still ends the hourglass.
                 CType(purchOrders(n), Sales.Documents.DeliveryNote).SetDeliveryStatus_NotDelivered()
             Next
-            Portal.SaveAndCloseItems(purchOrders, Nothing)
+            Portal.SaveAndCloseItems(purchOrders, pi:=Nothing)
 
         Finally
             Application.EndHourglass()
@@ -161,7 +161,7 @@ Public Class OverviewSalesOrdersDispatch
                 ' delivery note.
                 CType(purchOrders(n), Sales.Documents.DeliveryNote).SetStatusShipping(Nortavex.Business.Constants.Warehouse.Registry.CloseDeliveryNoteOnShipping.Value)
             Next
-            Portal.SaveAndCloseItems(purchOrders, Nothing)
+            Portal.SaveAndCloseItems(purchOrders, pi:=Nothing)
 
         Finally
             Application.EndHourglass()

@@ -127,7 +127,7 @@ Namespace Warehouse
                     Next
 
                     ' All items are opened and changed first, then saved together after the loop.
-                    Portal.SaveAndCloseItems(bis, Nothing)
+                    Portal.SaveAndCloseItems(bis, pi:=Nothing)
                 End With
             Finally
                 Application.EndHourglass()
@@ -154,7 +154,7 @@ Namespace Warehouse
                         OnDeliveryNoteShipping(bis(i))
                     Next
 
-                    Portal.SaveAndCloseItems(bis, Nothing)
+                    Portal.SaveAndCloseItems(bis, pi:=Nothing)
                 End With
             Finally
                 Application.EndHourglass()

@@ -189,7 +189,7 @@ Namespace Warehouse
                         bis(i).Properties("WarehousePlaceItem_WarehousePlace_ID").ManagedValue = value
                     Next
 
-                    Portal.SaveAndCloseItems(bis, Nothing)
+                    Portal.SaveAndCloseItems(bis, pi:=Nothing)
                 End With
             Finally
                 Application.EndHourglass()
@@ -216,7 +216,7 @@ Namespace Warehouse
                         bis(i).Properties("WarehousePlaceItem_BatchNumber").ManagedValue = value
                     Next
 
-                    Portal.SaveAndCloseItems(bis, Nothing)
+                    Portal.SaveAndCloseItems(bis, pi:=Nothing)
                 End With
             Finally
                 Application.EndHourglass()

@@ -152,7 +152,7 @@ Namespace BusinessObjects
         ''' <param name="ButtonResult">Outputs the Button of the Result (OK/Cancel for SingleSelect, OK, SelectNone, SelectAll, UndoSelect, Cancel for MultiSelect)</param>
         ''' <param name="DefaultSelectedIDs">preset selected ID's, or an empty array or Nothing for no preselect</param>
         ''' <returns>an array holding the selceted IDs or an empty or a Nothing array if nothing was selected</returns>
-        Public Function BrowseMultiSelect(ByVal ObjectGUID As String, ByVal RestrictionSQL As String, ByVal RestrictionTable As String, Optional ByRef ButtonResult As MessageBoxButton = MessageBoxButton.OK, Optional ByVal DefaultSelectedIDs As Long() = Nothing) As Long()
+        Public Function BrowseMultiSelect(ByVal ObjectGUID As String, Optional ByVal RestrictionSQL As String = "", Optional ByVal RestrictionTable As String = "", Optional ByRef ButtonResult As MessageBoxButton = MessageBoxButton.OK, Optional ByVal DefaultSelectedIDs As Long() = Nothing) As Long()
             ' Delegates with no caption addition.
             Return BrowseMultiSelect("", ObjectGUID, RestrictionSQL, RestrictionTable, ButtonResult, DefaultSelectedIDs)
         End Function
