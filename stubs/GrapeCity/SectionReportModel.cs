@@ -46,7 +46,43 @@ namespace GrapeCity.ActiveReports.SectionReportModel
     public class Style
     {
         public string Name { get; set; }
+
+        /// <summary>CSS declarations, e.g. "font-weight: bold; text-align: center".</summary>
         public string Value { get; set; }
+
+        /// <summary>The text-align declaration; null when the style sets none.</summary>
+        public TextAlignment? Alignment
+        {
+            get
+            {
+                switch (Declaration("text-align"))
+                {
+                    case "left": return TextAlignment.Left;
+                    case "center": return TextAlignment.Center;
+                    case "right": return TextAlignment.Right;
+                    case "justify": return TextAlignment.Justify;
+                    default: return null;
+                }
+            }
+        }
+
+        public bool FontBold => Declaration("font-weight") == "bold";
+        public bool FontItalic => Declaration("font-style") == "italic";
+        public bool FontUnderline => (Declaration("text-decoration") ?? "").Contains("underline");
+
+        private string Declaration(string property)
+        {
+            foreach (var declaration in (Value ?? "").Split(';'))
+            {
+                var parts = declaration.Split(new[] { ':' }, 2);
+                if (parts.Length == 2 && string.Equals(parts[0].Trim(), property, StringComparison.OrdinalIgnoreCase))
+                {
+                    return parts[1].Trim().ToLowerInvariant();
+                }
+            }
+
+            return null;
+        }
     }
 
     public class StyleSheet : List<Style>
@@ -73,6 +109,8 @@ namespace GrapeCity.ActiveReports.SectionReportModel
         {
             Left = left; Top = top; Width = width; Height = height;
         }
+
+        public void SetBounds(RectangleF bounds) => SetBounds(bounds.Left, bounds.Top, bounds.Width, bounds.Height);
 
         /// <summary>Moves the control to the end of its section's list, which is drawn last.</summary>
         public void BringToFront()
@@ -207,8 +245,9 @@ namespace GrapeCity.ActiveReports.SectionReportModel
     /// <summary>A line or box that runs from a header section (Start) to its footer (End).</summary>
     public class CrossSectionLine : ARControl
     {
-        public string Start { get; set; }
-        public string End { get; set; }
+        /// <summary>Where the line starts in the header section and ends in the footer section.</summary>
+        public PointF Start { get; set; }
+        public PointF End { get; set; }
         public Color LineColor { get; set; } = Color.Black;
         public LineStyle LineStyle { get; set; }
         public float LineWeight { get; set; } = 1;
