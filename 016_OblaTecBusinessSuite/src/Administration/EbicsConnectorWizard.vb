@@ -48,7 +48,7 @@ Public Class EbicsConnectorWizard
         ' is cast to PrimeEbicsVersion through CByte, so it must fit in a byte.
         With Me.Properties.Add("Runtime_EbicsVersion", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             .RequiresValue = True
-            Dim listItems As New ListItems(False)
+            Dim listItems As New OblaTec.BW2Browser.Tools.ListItems(False)
             listItems.Add(&H5&, "H005")
             .ListItems = listItems
             .ListStrict = True
@@ -59,7 +59,7 @@ Public Class EbicsConnectorWizard
         ' stay valid members of that enum.
         With Me.Properties.Add("Runtime_AuthenticationVersion", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             .RequiresValue = True
-            Dim listItems As New ListItems(False)
+            Dim listItems As New OblaTec.BW2Browser.Tools.ListItems(False)
             listItems.Add(&H200&, "X002")
             .ListItems = listItems
             .ListStrict = True
@@ -68,7 +68,7 @@ Public Class EbicsConnectorWizard
 
         With Me.Properties.Add("Runtime_EncryptionVersion", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             .RequiresValue = True
-            Dim listItems As New ListItems(False)
+            Dim listItems As New OblaTec.BW2Browser.Tools.ListItems(False)
             listItems.Add(&H20000&, "E002")
             .ListItems = listItems
             .ListStrict = True
@@ -78,7 +78,7 @@ Public Class EbicsConnectorWizard
         ' Two signature versions are offered, and the second entry is the default.
         With Me.Properties.Add("Runtime_SignatureVersion", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
             .RequiresValue = True
-            Dim listItems As New ListItems(False)
+            Dim listItems As New OblaTec.BW2Browser.Tools.ListItems(False)
             listItems.Add(&H2&, "A005")
             listItems.Add(&H4&, "A006")
             .ListItems = listItems

@@ -103,7 +103,7 @@ Public Class AttributeValue
 
 		Protected Overrides Sub OnOpen()
 				MyBase.OnOpen()
-				Dim T As Table
+				Dim T As OblaTec.BW2Browser.Tools.Table
 				Dim Item_BO_ID As Long
 				Dim DataType As BusinessProperty.BusinessPropertyDataTypeEnum
 				' Column 0 is the business object ID, falling back to the characteristic. Column 1
@@ -168,7 +168,7 @@ Public Class AttributeValueRange
 		End Sub
 		Protected Overrides Sub OnOpen()
 				MyBase.OnOpen()
-				Dim T As Table
+				Dim T As OblaTec.BW2Browser.Tools.Table
 				Dim Item_BO_ID As Long
 				Dim DataType As BusinessProperty.BusinessPropertyDataTypeEnum
 				T = GetTable("SELECT COALESCE(Attribute_BusinessObject_ID, Attribute_Characteristic_ID) AS Attirbute_BO_ID, Caption_Caption[{CurrentLanguage}], Attribute_Datatype FROM terpAttributes INNER JOIN terpCaptions ON Attribute_ID = Caption_ID WHERE Attribute_ID=" & CStr(Properties("AttributeValueRange_Attribute_ID").Value))

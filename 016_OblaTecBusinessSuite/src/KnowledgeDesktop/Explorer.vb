@@ -148,7 +148,7 @@ Namespace KnowledgeDesktop
 
             For Each identifierGuid In identifierObjectGuids
 
-                Dim identifierInfo As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(identifierGuid)
+                Dim identifierInfo As OblaTec.BW2Browser.Infos.BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(identifierGuid)
 
                 If Portal.User.HasPermission(identifierInfo.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Read, identifierInfo, Nothing, Me) Then
                     resultGuids.Add(identifierGuid)
@@ -1533,7 +1533,7 @@ Namespace KnowledgeDesktop
                                 End Try
 
 
-                                Dim mh As FormHost = ContentHost()
+                                Dim mh As OblaTec.BW2Browser.Forms.FormHost = ContentHost()
                                 If Not mh Is Nothing Then
                                     Dim open_boid As Long = 0
                                     If tg.InnerTable.Columns.Exists("View_Overview_BusinessObject_ID") Then open_boid = CLng(tg.InnerTable.GetValue("View_Overview_BusinessObject_ID"))
@@ -3014,7 +3014,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         Protected ReadOnly Property ContentHost() As Forms.FormHost
             Get
                 Try
-                    Return CType(Me.Host.Control("FormHostView"), FormHost)
+                    Return CType(Me.Host.Control("FormHostView"), OblaTec.BW2Browser.Forms.FormHost)
                 Catch
                 End Try
             End Get

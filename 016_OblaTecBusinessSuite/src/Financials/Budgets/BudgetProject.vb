@@ -267,12 +267,12 @@ WHERE ProductVariant_ID = {ProductVariantId}"
 FROM terpProjects
 WHERE Project_ID = {Me.Properties("Budget_Item_ID").ValueAsInt64}"))
 
-    Dim PriceResult As Products.PriceCalculator.PriceAndDiscount
+    Dim PriceResult As Nortavex.Business.Products.PriceCalculator.PriceAndDiscount
     ' Only "Sales" takes the sales calculator, which also receives the account and price group.
     ' Any other prefix uses the purchase calculator.
     If Prefix = "Sales" Then
-      Dim PriceCalculator = ContainerFactory.GetItem(Of Products.PriceCalculator.Sales.ISalesPriceCalculator)(Nothing)
-      Dim Parameters As New Products.PriceCalculator.Sales.SalesPriceCalculatorParameters()
+      Dim PriceCalculator = ContainerFactory.GetItem(Of Nortavex.Business.Products.PriceCalculator.Sales.ISalesPriceCalculator)(Nothing)
+      Dim Parameters As New Nortavex.Business.Products.PriceCalculator.Sales.SalesPriceCalculatorParameters()
       Parameters.ProductId = ProductID
       Parameters.ProductVariantId = ProductVariantID
       Parameters.CompanyId = CompanyID
@@ -285,8 +285,8 @@ WHERE Project_ID = {Me.Properties("Budget_Item_ID").ValueAsInt64}"))
       Parameters.CurrencyRate = CurrencyRate
       PriceResult = PriceCalculator.Calculate(Parameters)
     Else
-      Dim PriceCalculator = ContainerFactory.GetItem(Of Products.PriceCalculator.Purchase.IPurchasePriceCalculator)(Nothing)
-      Dim Parameters As New Products.PriceCalculator.Purchase.PurchasePriceCalculatorParameters()
+      Dim PriceCalculator = ContainerFactory.GetItem(Of Nortavex.Business.Products.PriceCalculator.Purchase.IPurchasePriceCalculator)(Nothing)
+      Dim Parameters As New Nortavex.Business.Products.PriceCalculator.Purchase.PurchasePriceCalculatorParameters()
       Parameters.ProductId = ProductID
       Parameters.ProductVariantId = ProductVariantID
       Parameters.CompanyId = CompanyID

@@ -36,7 +36,7 @@ Namespace Financials.Creditors
         ' Sums all released documents with the same account and currency, not only those linked to
         ' documentId.
         sql = "Select " & m_Prefix & "Document_ID, " & m_Prefix & "Document_BOID, " & m_Prefix & "Document_AmountTotal FROM terp" & m_Prefix & "Documents WHERE " & m_Prefix & "Document_Edit_Status_Dimension_ID = " & Nortavex.Business.Constants.Sales.Dimensions.EditStatusReleased.Id & " AND " & m_Prefix & "Document_Account_ID=" & accountId & " AND " & m_Prefix & "Document_Currency_ID=" & currencyId
-        Dim itemsTable As Table = Portal.GetTable(doc.ReplaceSQL(sql))
+        Dim itemsTable As OblaTec.BW2Browser.Tools.Table = Portal.GetTable(doc.ReplaceSQL(sql))
         If Not itemsTable Is Nothing AndAlso itemsTable.RowCount > 0 Then
           For irow As Integer = 0 To itemsTable.RowCount - 1
             Dim bo As Int64 = CType(itemsTable.GetValue(irow, m_Prefix & "Document_BOID"), Int64)

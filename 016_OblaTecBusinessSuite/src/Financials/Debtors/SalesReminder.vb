@@ -113,7 +113,7 @@ AND SalesDocument_Edit_Status_Dimension_ID NOT IN ({1}, {2}, {3})",
 			' GetPaymentPartReportId returns 0 when no payment slip applies, and then nothing is
 			' printed.
 			If relId <> 0 Then
-				Using re As New Reports.ReportEngine(Me, relId, False, False)
+				Using re As New OblaTec.BusinessSuite.Reports.ReportEngine(Me, relId, False, False)
 					re.PrintReport(False, "", 1)
 				End Using
 			End If
@@ -124,14 +124,14 @@ AND SalesDocument_Edit_Status_Dimension_ID NOT IN ({1}, {2}, {3})",
 			Dim relId = GetDefaultReportID()
 			Dim relId2 = GetPaymentPartReportId()
 			If relId <> 0 Then
-				Using re As New Reports.ReportEngine(Me, relId, False, False)
+				Using re As New OblaTec.BusinessSuite.Reports.ReportEngine(Me, relId, False, False)
 					re.PrintReport(False, "", 1)
 				End Using
 			End If
 			' The two reports print independently, so a missing reminder report does not stop the
 			' payment slip.
 			If relId2 <> 0 Then
-				Using re As New Reports.ReportEngine(Me, relId2, False, False)
+				Using re As New OblaTec.BusinessSuite.Reports.ReportEngine(Me, relId2, False, False)
 					re.PrintReport(False, "", 1)
 				End Using
 			End If

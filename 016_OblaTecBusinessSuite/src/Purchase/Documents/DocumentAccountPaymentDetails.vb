@@ -315,7 +315,7 @@ Namespace Purchase.Documents
                         ' Empty references pass here; the mandatory check for QR is done in
                         ' AssertValid on save.
                         If Not String.IsNullOrEmpty(isrReference) _
-                            AndAlso Not ContainerFactory.GetItem(Of Common.Payments.CustomerCreditTransferInitiation.Validation.IIsrReferenceValidator)(Nothing).IsCorrectReference(
+                            AndAlso Not ContainerFactory.GetItem(Of Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation.IIsrReferenceValidator)(Nothing).IsCorrectReference(
                                         isrReference) Then
                             ShowInformation(Of IInteractive)("ErrorCheckDigitReference", "Prime", True, Nothing)
                             cancel = True
@@ -327,7 +327,7 @@ Namespace Purchase.Documents
                     Try
                         Dim scorReference = CStr(NewValue)
                         If Not String.IsNullOrEmpty(scorReference) _
-                            AndAlso Not ContainerFactory.GetItem(Of Common.Payments.CustomerCreditTransferInitiation.Validation.IScorReferenceValidator)(Nothing).IsCorrectReference(
+                            AndAlso Not ContainerFactory.GetItem(Of Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation.IScorReferenceValidator)(Nothing).IsCorrectReference(
                                     scorReference) Then
 
                             ShowInformation(Of IInteractive)("ErrorCheckDigitReference", "Prime", True, Nothing)

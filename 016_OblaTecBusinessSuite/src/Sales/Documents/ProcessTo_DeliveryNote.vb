@@ -16,7 +16,7 @@ Namespace Sales.Documents
             Select Case SourceDocumentCode.ToLower(System.Globalization.CultureInfo.InvariantCulture)
                 Case "order"
                     Dim BoID As Long = t.GetValue(ix, "SalesDocumentItem_BOID")
-                    Dim bi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(BoID)
+                    Dim bi As OblaTec.BW2Browser.Infos.BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(BoID)
                     If bi.IsInGroup("3fe286ee-c75f-48dc-9c73-1775b0205911") Then
                         ' This is a product line
                         If bi.GUID = "02828481-72fe-4fc4-b90c-e6c9b03adcac" OrElse bi.GUID = "d4dff730-df13-4574-a6c3-d61c80693d06" Then
@@ -41,7 +41,7 @@ Namespace Sales.Documents
             Select Case SourceDocumentCode.ToLower(System.Globalization.CultureInfo.InvariantCulture)
                 Case "order"
                     Dim BoID As Long = t.GetValue(ix, "SalesDocumentItem_BOID")
-                    Dim bi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(BoID)
+                    Dim bi As OblaTec.BW2Browser.Infos.BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(BoID)
                     If bi.IsInGroup("3fe286ee-c75f-48dc-9c73-1775b0205911") Then
                         ' This is a product line
                         If CBool(t.GetValue(ix, "SalesDocumentItem_RequiresDelivery")) OrElse
@@ -148,7 +148,7 @@ Namespace Sales.Documents
                 For i As Integer = 0 To t.RowCount - 1
                     If CInt(t.GetValue(i, "SalesDocumentItem_Checked")) <> ProcessToItemCheckedStatus.Checked Then
                         Dim BoID As Long = t.GetValue(i, "SalesDocumentItem_BOID")
-                        Dim bi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(BoID)
+                        Dim bi As OblaTec.BW2Browser.Infos.BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(BoID)
                         If bi.GUID = "02828481-72fe-4fc4-b90c-e6c9b03adcac" OrElse bi.GUID = "d4dff730-df13-4574-a6c3-d61c80693d06" Then
                             If CDec(t.GetValue(i, "SalesDocumentItem_Discount")) <> 0 Then toBeChecked.Add(CLng(t.GetValue(i, "SalesDocumentItem_ID")))
                         End If

@@ -11,7 +11,7 @@ Namespace Sales.Documents
         ''' </summary>
         Protected Overrides Function IsCheckable(ByVal t As OblaTec.BW2Browser.Tools.Table, ByVal ix As Integer, ByVal bDefault As Boolean) As Boolean
             Dim BoID As Long = t.GetValue(ix, "SalesDocumentItem_BOID")
-            Dim bi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(BoID)
+            Dim bi As OblaTec.BW2Browser.Infos.BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(BoID)
             ' This is a product line
             If bi.IsInGroup("3fe286ee-c75f-48dc-9c73-1775b0205911") Then
 

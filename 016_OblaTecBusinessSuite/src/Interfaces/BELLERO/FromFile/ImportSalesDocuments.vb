@@ -457,9 +457,9 @@ Namespace Interfaces.BELLERO.FromFile
                 ' A missing file is logged, and the document is still committed.
                 If File.Exists(FilePath) Then
                     Dim fi As FileInfo = New FileInfo(FilePath)
-                    Dim oParams As Documents.CreateAttachmentParameters = New Documents.CreateAttachmentParameters(ItemID, fi.FullName)
-                    Dim DocumentService As Documents.IDocumentService = Nothing
-                    DocumentService = ContainerFactory.GetItem(Of Documents.IDocumentService)(Nothing)
+                    Dim oParams As Nortavex.Business.CRM.Documents.CreateAttachmentParameters = New Nortavex.Business.CRM.Documents.CreateAttachmentParameters(ItemID, fi.FullName)
+                    Dim DocumentService As Nortavex.Business.CRM.Documents.IDocumentService = Nothing
+                    DocumentService = ContainerFactory.GetItem(Of Nortavex.Business.CRM.Documents.IDocumentService)(Nothing)
                     DocumentService.CreateAttachment(m_dbs, oParams)
                 Else
                     m_LogText.Append("File not found: " & FilePath).Append(" - At " & m_LogAtRow).Append(vbNewLine)

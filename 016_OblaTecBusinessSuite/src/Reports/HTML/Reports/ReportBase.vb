@@ -104,11 +104,11 @@ Namespace Reports.HTML.Reports
                 End Try
             Else
                 ' direct print
-                Dim _W As Word.Application = ReportEngine.WordApplication
-                Dim _D As Word.Document = Nothing
+                Dim _W As OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application = ReportEngine.WordApplication
+                Dim _D As OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document = Nothing
                 Try
                     If _W Is Nothing Then
-                        _W = New Word.Application(ReportEngine.Portal)
+                        _W = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application(ReportEngine.Portal)
                     End If
                     _D = _W.AddDocument(m_FileName, AccessMethod.Open)
                     _D.Print(Word.Document.PrintRange.wdPrintAllDocument, "", "", "")

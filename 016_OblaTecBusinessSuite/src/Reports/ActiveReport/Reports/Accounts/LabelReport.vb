@@ -48,7 +48,7 @@ Public Class LabelReport
                                 ' Only Employee items supply an address; any other item leaves the
                                 ' text unchanged.
                                 If TypeOf Pers Is BusinessSuite.Personnels.Employee Then
-                                    MailingAddress.Text = CType(Pers, Personnels.Employee).GetMailingAddress()
+                                    MailingAddress.Text = CType(Pers, OblaTec.BusinessSuite.Personnels.Employee).GetMailingAddress()
                                 End If
 
                             Finally
