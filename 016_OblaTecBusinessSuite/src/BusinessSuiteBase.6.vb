@@ -232,7 +232,7 @@ WHERE ProjectAccount_Account_ID = {2}))", "--SqlIdPlaceholder--", "--SqlIdPlaceh
                 ' Every occurrence of the placeholder is replaced, which is what lets one token
                 ' stand for several slots in the SQL text.
                 recommendedFilter.SQLRestriction = sqlRestriction.Replace(sqlIdPlaceholder, sourceID.ToString())
-                recommendedFilter.FilterType = FilterType.Recommended
+                recommendedFilter.FilterType = FilterType.Custom
                 ' The key is taken from the count before the add, so keys run RecommendedFilter_0,
                 ' RecommendedFilter_1 and so on. They are unique only within this property's list.
                 recommendedFilter.ExtKey = "RecommendedFilter_" & recommendedFilters.Count

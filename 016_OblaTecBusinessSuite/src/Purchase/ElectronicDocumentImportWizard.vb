@@ -397,7 +397,7 @@ Namespace Purchase
 					filter.PictureKey = "accounts"
 					filter.PictureKeyOverlay = "favorites_small"
 					filter.SQLRestriction = projectlist
-					filter.FilterType = BW2Browser.BusinessObjects.FilterType.Temporary
+					filter.FilterType = BW2Browser.BusinessObjects.FilterType.Custom
 					filter.ExtKey = "RecommendedFilter"
 					filter.TemporaryFilterWithoutHistory = True
 

@@ -102,7 +102,7 @@ Public Class CalendarView
             oFilter.FilterBOID = Portal.GetItemIDbyGUID("e8402f4b-5e39-41cc-b8a0-2884ba79238e")
             oFilter.ORKey = "CalendarAssignemnts"
 
-            oFilter.FilterType = BW2Browser.BusinessObjects.FilterType.AdditionalSql
+            oFilter.FilterType = BW2Browser.BusinessObjects.FilterType.Custom
             oFilter.VisibleInToolbar = True
             oFilter.SQLRestriction = "([{IDColumnPrefix}]_AssignedTo_Personnel_ID IN ([{Item_ID}]))"
             oFilter.TemporaryFilterWithoutHistory = True
@@ -114,7 +114,7 @@ Public Class CalendarView
             Dim oFilter As New BW2Browser.BusinessObjects.SimpleSQLFilter()
 
             oFilter.CaptionKey = "hideinvitations"
-            oFilter.FilterType = BW2Browser.BusinessObjects.FilterType.Hidden
+            oFilter.FilterType = BW2Browser.BusinessObjects.FilterType.System
             oFilter.VisibleInToolbar = False
             oFilter.WithSeperator = False
             ' The first ID is written without a comma and the rest with a leading one. Example:

@@ -52,7 +52,7 @@ WHERE FinancialStatementItemRelation_FinancialStatementItem_ID = " & ID).GetTabl
     ElseIf Amount <> 0 Then
       Throw New Nortavex.LocalizableException("AmountWrongly", "Wrong amount")
     Else
-      Properties("FinancialStatementItem_Status").ManagedValue = FinancialStatementItemStatus.Closed
+      Properties("FinancialStatementItem_Status").ManagedValue = FinancialStatementItemStatus.Open
       Save()
       ContainerFactory.GetItem(Of IFinancialStatementProcessor)(Nothing).UpdateFinancialStatementStatus(Parent.UniqueId)
     End If
