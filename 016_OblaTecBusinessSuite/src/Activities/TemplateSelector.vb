@@ -206,7 +206,7 @@ WHERE DocumentTemplate_ActivityTemplateSelector_ID = {ID}")
 
         Private Sub RefreshTemplateGridToolbars()
             If treeGrids IsNot Nothing Then
-                For Each grid In treeGrids
+                For Each grid As TreeGrid In treeGrids
                     If grid.Page.Visible Then
                         ' Clearing the menu lets the grid rebuild its toolbar for the new object
                         ' type.

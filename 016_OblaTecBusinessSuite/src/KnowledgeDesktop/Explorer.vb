@@ -1699,7 +1699,7 @@ Namespace KnowledgeDesktop
 
                 'check if a treegrid has a ribbonmenukey assigned
                 If xbmp Is Nothing Then
-                    For Each c As Control In host.GetControls
+                    For Each c As OblaTec.BW2Browser.Forms.Control In host.GetControls
                         If TypeOf c Is OblaTec.BW2Browser.Controls.TreeGrid Then
                             Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(c, OblaTec.BW2Browser.Controls.TreeGrid)
                             If Not String.IsNullOrEmpty(tg.RibbonMenuKeys) Then

@@ -50,7 +50,7 @@ Namespace Catalogs.Export
 
             m_Engine.ResetProgress(MaxProgress)
 
-            Dim OriginalFilesPath As String = PrintFilesPath()
+            Dim OriginalFilesPath As String = PrintFilesPath
 
             For LanguageIndex As Integer = 0 To Languages.GetUpperBound(0)
 
@@ -275,7 +275,7 @@ Namespace Catalogs.Export
             End If
 
             If CDExportData OrElse CDExportStructure Then
-                Dim OriginalFilesPath As String = PrintFilesPath()
+                Dim OriginalFilesPath As String = PrintFilesPath
 
                 ' Pictures go once into the root output folder, before the per-language subfolders
                 ' are set.
@@ -311,7 +311,7 @@ Namespace Catalogs.Export
         End Sub
 
         Private Sub ExportDefaultSettings()
-            Dim FilePath As String = PrintFilesPath() & "\DefaultSettings.txt"
+            Dim FilePath As String = PrintFilesPath & "\DefaultSettings.txt"
             m_Engine.IncreaseProgress("ExportDefaultSettings", FilePath)
 
             Using FST As New FileStream(FilePath, FileMode.Create, FileAccess.Write)
@@ -329,7 +329,7 @@ Namespace Catalogs.Export
         End Sub
 
         Private Sub ExportTreeView()
-            Dim FilePath As String = PrintFilesPath() & "\BW2CatalogTreeView.txt"
+            Dim FilePath As String = PrintFilesPath & "\BW2CatalogTreeView.txt"
             Dim Separator As String = "///"
             m_Engine.IncreaseProgress("ExportTreeView", FilePath)
 
@@ -445,7 +445,7 @@ Namespace Catalogs.Export
                     ' With data exported, an element enters the tree only if its HTML file was
                     ' actually written. Otherwise HasDataToExport decides whether the entry would
                     ' point at anything.
-                    If Not System.IO.File.Exists(PrintFilesPath() & "\" & FileName & GetFileExtension(OutputFormat.HTML)) Then FileName = ""
+                    If Not System.IO.File.Exists(PrintFilesPath & "\" & FileName & GetFileExtension(OutputFormat.HTML)) Then FileName = ""
                 Else
                     If Not HasDataToExport(Type, Info.ID, OutputFormat.HTML) Then FileName = ""
                 End If

@@ -184,7 +184,7 @@ Namespace Catalogs.Export.Dialog
                     If cont.Pages.Exists("PagePrintSettings") Then
                         ' Print settings matter only for a limited range, so the page is hidden
                         ' for All.
-                        cont.Pages.Item("PagePrintSettings").Visible = (Me.ExportRange <> Export.Dialog.DialogBase.Range.All)
+                        cont.Pages.Item("PagePrintSettings").Visible = (Me.ExportRange <> DialogBase.Range.All)
                     End If
                 End If
             End If
