@@ -2580,7 +2580,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			counterTable = New Hashtable
 			For loopCount = 0 To boi.PropertyInfos.Count - 1
 				pi = boi.PropertyInfos.Item(loopCount)
-				If (pi.PropertyType = OblaTec.BW2Browser.Infos.PropertyInfo.PropertyTypeEnum.ptMaster) Then
+				If (pi.PropertyType = OblaTec.BW2Browser.Infos.PropertyInfo.PropertyTypeEnum.ID) Then
 					counterTable.Item(pi.Table.ToLower(System.Globalization.CultureInfo.InvariantCulture)) = pi.Name
 				End If
 			Next

@@ -54,7 +54,7 @@ Namespace Projects
         End Sub
 
         <CallableAction>
-        Public Sub ConvertToOpportunity()
+        Public Overloads Sub ConvertToOpportunity()
 
             ' Nothing is converted unless the user confirms the question.
             If Me.ActionCallerInfo.IsToInvokeMsgBox("ConvertToOpportunityQuestion", Me.BusinessObject.CurrentCaption & ": " & Me.Properties("Project_Name").Value) Then

@@ -83,7 +83,7 @@ Public Class Bauproject
 	End Sub
 
 	<CallableAction(CallableActionMode.None)>
-	Public Sub ConvertToOpportunity()
+	Public Overloads Sub ConvertToOpportunity()
 		' Nothing changes unless the user confirms.
 		If ActionCallerInfo.IsToInvokeMsgBox("ConvertToOpportunityQuestion", BusinessObject.CurrentCaption & ": " & CStr(Properties("Project_Name").Value)) Then
 			Using dbs As DBScript = Portal.CreateDBScript

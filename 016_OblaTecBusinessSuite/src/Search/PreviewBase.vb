@@ -1199,7 +1199,7 @@ Namespace Search
       If Host Is Nothing Then Return
 
       Select Case Context.Type
-        Case ExportContext.ExportType.Layout
+        Case ExportContext.ExportType.Web
           If Host.AvailableInWeb Then
             tw.WriteStartElement("OverviewBaseSearch")
             tw.WriteAttributeString("OverviewBaseSearchStyle", "13")
