@@ -82,7 +82,7 @@ Friend Class SpecialSettings
                         'find the control
                         Try
                             Select Case ap.Type
-                                Case ReportType.Section
+                                Case ReportType.ReportHeader To ReportType.Detail
                                     oControl = m_Report.Sections(ap.Name)
                                 Case Else
                                     oControl = ReportBase.FindControl(m_Report, ap.Name)
@@ -159,7 +159,7 @@ Friend Class SpecialSettings
 
                     Try
                         Select Case ap.Type
-                            Case ReportType.Section
+                            Case ReportType.ReportHeader To ReportType.Detail
                                 oControl = m_Report.Sections(ap.Name)
                             Case Else
                                 oControl = ReportBase.FindControl(m_Report, ap.Name)

@@ -111,7 +111,7 @@ Namespace Reports.HTML.Reports
                         _W = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application(ReportEngine.Portal)
                     End If
                     _D = _W.AddDocument(m_FileName, AccessMethod.Open)
-                    _D.Print(Word.Document.PrintRange.wdPrintAllDocument, "", "", "")
+                    _D.Print(OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document.PrintRange.Document, "", "", "")
                 Catch ex As Exception
                     ' Direct print errors are logged only; the user sees no message.
                     ReportEngine.Portal.Trace.Log(ex.Message, ReportEngine.BusinessItem)
