@@ -154,7 +154,7 @@ Namespace Financials
 
             m_CurrencyRateCorrections = New Dictionary(Of Long, Decimal)
             m_CurrencyIds = New HashSet(Of Long)
-            With Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal)
+            With Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
                 .BrowseGUID = "73282322-ad0b-4ad0-a08c-4af49deee133"   '' Company Advanced Query
                 ' The company picklist is limited to companies allowed under the Financials role.
                 .UserValidationRuleSQL = "[{SQLTemplate.Company.WhereAllowROLE(ROLE=Financials)}]"

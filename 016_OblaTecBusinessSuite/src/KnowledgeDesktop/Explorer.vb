@@ -2268,7 +2268,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                 DirectCast(EmailActivity, Activities.EmailBase).Recipients.ClearAll()
                 EmailActivity.Show()
 
-                Dim indx As Page
+                Dim indx As OblaTec.BW2Browser.Forms.Page
 
                 Using script = Me.Portal.CreateDBScript()
 
