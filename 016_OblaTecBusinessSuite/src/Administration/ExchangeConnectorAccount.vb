@@ -11,6 +11,7 @@ Imports OblaTec.BW2Browser.Infos
 Imports OblaTec.BW2Browser.Tools
 Imports Nortavex
 Imports Nortavex.Connectivity.Exchange
+Imports Nortavex.Diagnostics.Extensions
 
 Namespace Administration
 

@@ -89,7 +89,7 @@ Namespace Reports.ActiveReport.Designer
                             Y = GetValue(CommonProperty.Top, Y, m_SetY, I)
                             Height = GetValue(CommonProperty.Height, Height, m_SetHeight, I)
                             Width = GetValue(CommonProperty.Width, Width, m_SetWidth, I)
-                        Case Type.StaticControl, Type.ShadedStaticControl
+                        Case Type.SpecialControl
                             Height = GetValue(CommonProperty.Height, Height, m_SetHeight, I)
                     End Select
                     Visible = GetValue(CommonProperty.Visible, Visible, m_SetVisible, I)
