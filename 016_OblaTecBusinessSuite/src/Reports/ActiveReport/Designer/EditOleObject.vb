@@ -14,7 +14,7 @@ Namespace Reports.ActiveReport.Designer
 
     Protected Overrides Sub OnCreate()
       MyBase.OnCreate()
-      Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+      Properties.Add("BackColor", BusinessProperty.BusinessPropertyDataTypeEnum.tColor, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
       AddAlignment()
       Properties.Add("Class", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
       Properties.Add("Hyperlink", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
