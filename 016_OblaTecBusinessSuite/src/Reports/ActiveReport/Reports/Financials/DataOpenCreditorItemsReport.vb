@@ -49,13 +49,13 @@ Namespace Reports.ActiveReport.Reports.Financials
             Dim info = Me.ReportEngine.Portal.ConfigurationInfo.BusinessObjectInfos.Item(CLng(tbDetails.GetValue(index, "PurchaseDocument_BOID")))
             ' The creditor mapping runs opposite to the debtor report: a negative balance here
             ' counts as credit.
-            Return info.IsInGroup(PurchaseOld.Groups.CreditorNegativeBalance.ID)
+            Return info.IsInGroup(Nortavex.Business.Constants.Purchase.Groups.CreditorNegativeBalance.ID)
         End Function
 
         Protected Overrides Function IsDebitBalance(ByVal tbDetails As BW2Browser.Tools.Table, ByVal index As Integer) As Boolean
             Dim info = Me.ReportEngine.Portal.ConfigurationInfo.BusinessObjectInfos.Item(CLng(tbDetails.GetValue(index, "PurchaseDocument_BOID")))
             ' A positive creditor balance counts as debit.
-            Return info.IsInGroup(PurchaseOld.Groups.CreditorPositiveBalance.ID)
+            Return info.IsInGroup(Nortavex.Business.Constants.Purchase.Groups.CreditorPositiveBalance.ID)
         End Function
     End Class
 

@@ -46,13 +46,13 @@ Namespace Reports.ActiveReport.Reports.Financials
             Dim info = Me.ReportEngine.Portal.ConfigurationInfo.BusinessObjectInfos.Item(CLng(tbDetails.GetValue(index, "SalesDocument_BOID")))
             ' A negative debtor balance is the debit side, as in DataReminderReport, where it is
             ' written to Soll with side 0.
-            Return info.IsInGroup(SalesOld.Groups.DebtorNegativeBalance.ID)
+            Return info.IsInGroup(Nortavex.Business.Constants.Sales.Groups.DebtorNegativeBalance.ID)
         End Function
 
         Protected Overrides Function IsCreditBalance(ByVal tbDetails As BW2Browser.Tools.Table, ByVal index As Integer) As Boolean
             Dim info = Me.ReportEngine.Portal.ConfigurationInfo.BusinessObjectInfos.Item(CLng(tbDetails.GetValue(index, "SalesDocument_BOID")))
             ' A positive debtor balance is the credit side.
-            Return info.IsInGroup(SalesOld.Groups.DebtorPositiveBalance.ID)
+            Return info.IsInGroup(Nortavex.Business.Constants.Sales.Groups.DebtorPositiveBalance.ID)
         End Function
     End Class
 
