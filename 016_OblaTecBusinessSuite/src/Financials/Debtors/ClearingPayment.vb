@@ -166,7 +166,7 @@ Namespace Financials.Debtors
 		Protected Overrides Sub OnFillToolBar()
 			MyBase.OnFillToolBar()
 
-			Host.ToolBar.Add(Menus("Close"), True, ToolBarView.TV_CELL_LEFT)
+			Host.ToolBar.Add(Menus("Close"), True, 0)
 		End Sub
 
 		Protected Overrides Sub OnDispose()

@@ -13,14 +13,14 @@ Namespace Reports.ActiveReport.Reports.Financials
         ''' </summary>
         Protected Overrides Sub OnAfterAddDataFields()
             MyBase.OnAfterAddDataFields()
-            AddDataField(ReportUtilities.DataBinder.SQLType.Master, "RuntimeAccount", "", Nothing)
-            AddDataField(ReportUtilities.DataBinder.SQLType.Master, "RuntimeAccountContactName", "", Nothing)
+            AddDataField(DataBinder.SQLType.Master, "RuntimeAccount", "", Nothing)
+            AddDataField(DataBinder.SQLType.Master, "RuntimeAccountContactName", "", Nothing)
         End Sub
 
         Protected Overrides Sub OnAfterGetData()
             MyBase.OnAfterGetData()
             ' Runs after the base data has been loaded into the report tables.
-            ReportUtilities.AccountInfoHelper.AddAccountInfoToReportTables(Me)
+            AccountInfoHelper.AddAccountInfoToReportTables(Me)
         End Sub
     End Class
 End Namespace
