@@ -344,7 +344,7 @@ Public Class ExplorerPlus
                 If vid <> 0 Then
                     ' Stored as "tab;view", e.g. tab 12 and view 345 give "12;345".
                     ' OnLayoutComplete reads part 0 as the tab and part 1 as the view.
-                    Dim settingValue = String.Join(";", {m_ExplorerViewFilterID, vid})
+                    Dim settingValue = String.Join(";", New Object() {m_ExplorerViewFilterID, vid})
                     Me.UserSettings.SetValue(UserSettingsForStartupViewItem, settingValue)
                 End If
             Catch

@@ -212,7 +212,7 @@ Namespace Reports
             SetLanguage()
             m_InDesignMode = InDesignMode
 
-            If (OblaTec.BW2Browser.Portal.LogGetTables()) Then
+            If (OblaTec.BW2Browser.Portal.LogGetTables) Then
                 m_StartDate = Date.Now
                 m_Portal.Trace.Log(".... Start ReportEngine", Me)
             End If
@@ -337,7 +337,7 @@ Namespace Reports
             If (Not m_Disposing) Then Exit Sub
             ' m_StartDate is only set when this logging is on. The timing here checks the same
             ' flag.
-            If (OblaTec.BW2Browser.Portal.LogGetTables()) Then
+            If (OblaTec.BW2Browser.Portal.LogGetTables) Then
                 Dim endTime As DateTime = DateTime.Now
                 m_Portal.Trace.LogTiming(".... End ReportEngine: " & Format(endTime, "HH:mm:ss.ffff"), CInt(endTime.Subtract(m_StartDate).TotalMilliseconds))
             End If
@@ -1142,7 +1142,7 @@ Namespace Reports
             Dim startTime As DateTime
             Try
                 If Cancelled Then Exit Sub
-                If (OblaTec.BW2Browser.Portal.LogGetTables()) Then
+                If (OblaTec.BW2Browser.Portal.LogGetTables) Then
                     startTime = DateTime.Now
                     m_Portal.Trace.Log("START ShowReport", Me)
                 End If
@@ -1184,7 +1184,7 @@ Namespace Reports
                         ARReportBinder.Show()
                 End Select
                 RaiseEvent OnAfterShow(m_Document)
-                If (OblaTec.BW2Browser.Portal.LogGetTables()) Then
+                If (OblaTec.BW2Browser.Portal.LogGetTables) Then
                     Dim endTime As DateTime = DateTime.Now
                     m_Portal.Trace.LogTiming("END ShowReport: " & Format(endTime, "HH:mm:ss.ffff"), CInt(endTime.Subtract(startTime).TotalMilliseconds))
                 End If

@@ -136,25 +136,25 @@ Namespace Financials.Creditors
         ''' LoadBankDataProperties.
         ''' </summary>
         Public Shared Sub AddBankDataProperties(bi As BusinessItem)
-            Dim bp01 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_ClearingNumber", 1, True, 0, 0)
+            Dim bp01 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_ClearingNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             bp01.RequiresValue = False
             bp01.ReadOnly = True
-            Dim bp02 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_Name", 1, True, 0, 0)
+            Dim bp02 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_Name", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             bp02.RequiresValue = False
             bp02.ReadOnly = True
-            Dim bp03 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_Street", 1, True, 0, 0)
+            Dim bp03 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_Street", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             bp03.RequiresValue = False
             bp03.ReadOnly = True
-            Dim bp04 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_PostalCode", 1, True, 0, 0)
+            Dim bp04 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_PostalCode", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             bp04.RequiresValue = False
             bp04.ReadOnly = True
-            Dim bp05 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_City", 1, True, 0, 0)
+            Dim bp05 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_City", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             bp05.RequiresValue = False
             bp05.ReadOnly = True
-            Dim bp06 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_Country_Dimension_ID", 5, True, 0, 0)
+            Dim bp06 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_Country_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             bp06.RequiresValue = False
             bp06.ReadOnly = True
-            Dim bp07 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_HouseNumber", 1, True, 0, 0)
+            Dim bp07 As BusinessProperty = bi.Properties.Add("Foreign_AccountPaymentDetail_Bank_HouseNumber", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
             bp07.RequiresValue = False
             bp07.ReadOnly = True
         End Sub

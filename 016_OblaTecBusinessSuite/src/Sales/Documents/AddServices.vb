@@ -207,7 +207,7 @@ Namespace Sales.Documents
                 dbs.AddSQL("UPDATE terpServices SET Service_SalesDocument_ID=" & tParentID & _
                            ", Service_Status_Dimension_ID = " & Portal.GetItemIDbyGUID("25fc9867-4d66-4ac8-8ded-bdafbd164747") & _
                            " WHERE Service_ID=" & mID)
-                Portal.PostServerEvent(dbs, 11, mID, BOID)
+                Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, mID, BOID)
                 dbs.AddUnlockItem(mID, BOID)
             Next
         End Sub
