@@ -27,6 +27,11 @@ Namespace Sales.Documents
 
     Private m_ServicesToInvoiceCell As Integer = -1
 
+    ' The runtime properties of the add-lines dialog that DocumentBase.AddDocumentItems fills the same way.
+    Private Const DropTarget_BusinessProperty As String = "Runtime_DropTarget_ID"
+    Private Const DropTarget_NodeOrder_Property As String = "Runtime_DropTarget_NodeOrder"
+    Private Const DropTarget_NodeOrderStep_Property As String = "Runtime_DropTarget_NodeOrderStep"
+
     ''' <summary>
     ''' Sets where newly added lines are inserted. If nothing is selected while the form is visible,
     ''' no target is set.
