@@ -148,7 +148,7 @@ Namespace KnowledgeDesktop
 
             For Each identifierGuid In identifierObjectGuids
 
-                Dim identifierInfo As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(identifierGuid)
+                Dim identifierInfo As OblaTec.BW2Browser.Infos.BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(identifierGuid)
 
                 If Portal.User.HasPermission(identifierInfo.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Read, identifierInfo, Nothing, Me) Then
                     resultGuids.Add(identifierGuid)
@@ -1533,7 +1533,7 @@ Namespace KnowledgeDesktop
                                 End Try
 
 
-                                Dim mh As FormHost = ContentHost()
+                                Dim mh As OblaTec.BW2Browser.Forms.FormHost = ContentHost()
                                 If Not mh Is Nothing Then
                                     Dim open_boid As Long = 0
                                     If tg.InnerTable.Columns.Exists("View_Overview_BusinessObject_ID") Then open_boid = CLng(tg.InnerTable.GetValue("View_Overview_BusinessObject_ID"))
@@ -1699,7 +1699,7 @@ Namespace KnowledgeDesktop
 
                 'check if a treegrid has a ribbonmenukey assigned
                 If xbmp Is Nothing Then
-                    For Each c As Control In host.GetControls
+                    For Each c As OblaTec.BW2Browser.Forms.Control In host.GetControls
                         If TypeOf c Is OblaTec.BW2Browser.Controls.TreeGrid Then
                             Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(c, OblaTec.BW2Browser.Controls.TreeGrid)
                             If Not String.IsNullOrEmpty(tg.RibbonMenuKeys) Then
@@ -2268,7 +2268,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                 DirectCast(EmailActivity, Activities.EmailBase).Recipients.ClearAll()
                 EmailActivity.Show()
 
-                Dim indx As Page
+                Dim indx As OblaTec.BW2Browser.Forms.Page
 
                 Using script = Me.Portal.CreateDBScript()
 
@@ -3014,7 +3014,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         Protected ReadOnly Property ContentHost() As Forms.FormHost
             Get
                 Try
-                    Return CType(Me.Host.Control("FormHostView"), FormHost)
+                    Return CType(Me.Host.Control("FormHostView"), OblaTec.BW2Browser.Forms.FormHost)
                 Catch
                 End Try
             End Get
