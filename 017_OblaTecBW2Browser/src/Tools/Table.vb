@@ -219,6 +219,13 @@ Partial Public Class Table
             Return businessItemTextServiceLazy.Value
         End Get
     End Property
+    ''' <summary>
+    ''' The row whose first column holds the key (as GetRowIndex(key, 0)).
+    ''' </summary>
+    Public Function GetRowIndex(ByVal key As Object) As Integer
+        Return Me.GetRowIndex(key, 0)
+    End Function
+
     Public Function GetRowIndex(ByVal key As Object, ByVal ColumnName As String) As Integer
         If Me.Columns(ColumnName) = False Then Throw New ArgumentException("column doesn't exist: " & ColumnName)
         Return Me.GetRowIndex(key, Me.Columns.Column(ColumnName).m_Index)
