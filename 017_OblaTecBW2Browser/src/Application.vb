@@ -1436,8 +1436,8 @@ Partial Public Class Application
     Public Shared Function InputDate(BItem As BusinessItem,
                                     prompt As String,
                                     defaultResponse As DateTime,
-                                    min As DateTime,
-                                    max As DateTime,
+                                    Optional min As DateTime = Nothing,
+                                    Optional max As DateTime = #12/31/9999 11:59:59 PM#,
                                     Optional CurrentTitle As String = "Prime",
                                     Optional PictureKey As String = "msgbox2",
                                     Optional ReplaceTable As IDictionary = Nothing) _

@@ -239,7 +239,7 @@ Tryagain:
     ''' Returns bare addresses without display names. Empty input gives an empty array. Invalid
     ''' entries are skipped unless throwOnError is set.
     ''' </summary>
-    Public Shared Function SplitEmailAddresses(s As String, throwOnError As Boolean) As String()
+    Public Shared Function SplitEmailAddresses(s As String, Optional throwOnError As Boolean = False) As String()
         If String.IsNullOrEmpty(s) Then Return {}
 
         Dim result As New List(Of String)

@@ -13,7 +13,7 @@ namespace Nortavex.Business.Finance.PaymentOrders
         /// Throws LocalizableException when the document is in a matching payment order. At least
         /// one order type must be checked.
         /// </summary>
-        public static void AssertNotIncludedInPaymentOrder(Portal portal, string prefix, long documentId, bool checkOpenPaymentOrders, bool checkConfirmedPaymentOrders)
+        public static void AssertNotIncludedInPaymentOrder(Portal portal, string prefix, long documentId, bool checkOpenPaymentOrders, bool checkConfirmedPaymentOrders = true)
         {
             if (!checkOpenPaymentOrders && !checkConfirmedPaymentOrders)
             {
