@@ -263,6 +263,34 @@ Partial Public Class LiquidityPlanningReportGenerationService
         cell.DataType = New EnumValue(Of CellValues)(dataValues)
     End Sub
 
+    ''' <summary>
+    ''' Returns the cell at the 1-based Excel row and the column letters, creating the row and the cell
+    ''' in sheet order where the template has none.
+    ''' </summary>
+    Private Function GetCell(ByVal sheetData As SheetData, ByVal rowIndex As Integer, ByVal columnName As String) As Cell
+        Dim row As Row = sheetData.Elements(Of Row)().FirstOrDefault(Function(r) r.RowIndex IsNot Nothing AndAlso r.RowIndex.Value = CUInt(rowIndex))
+        If row Is Nothing Then
+            row = New Row() With {.RowIndex = CUInt(rowIndex)}
+            Dim nextRow As Row = sheetData.Elements(Of Row)().FirstOrDefault(Function(r) r.RowIndex IsNot Nothing AndAlso r.RowIndex.Value > CUInt(rowIndex))
+            If nextRow Is Nothing Then sheetData.Append(row) Else sheetData.InsertBefore(row, nextRow)
+        End If
+
+        Dim reference As String = columnName & rowIndex.ToString(CultureInfo.InvariantCulture)
+        Dim cell As Cell = row.Elements(Of Cell)().FirstOrDefault(Function(c) c.CellReference IsNot Nothing AndAlso c.CellReference.Value = reference)
+        If cell Is Nothing Then
+            cell = New Cell() With {.CellReference = reference}
+            ' Cells of a row are kept in column order: shorter letter runs first, then alphabetical.
+            Dim nextCell As Cell = row.Elements(Of Cell)().FirstOrDefault(Function(c) c.CellReference IsNot Nothing AndAlso ColumnOrder(c.CellReference.Value) > ColumnOrder(reference))
+            If nextCell Is Nothing Then row.Append(cell) Else row.InsertBefore(cell, nextCell)
+        End If
+        Return cell
+    End Function
+
+    Private Shared Function ColumnOrder(ByVal cellReference As String) As String
+        Dim letters As String = New String(cellReference.TakeWhile(Function(ch) Char.IsLetter(ch)).ToArray())
+        Return letters.Length.ToString("D2", CultureInfo.InvariantCulture) & letters
+    End Function
+
     Private Sub InitExcelSheetColumnNames()
         Dim initials As String() = {"", "A", "B", "C"}
 
