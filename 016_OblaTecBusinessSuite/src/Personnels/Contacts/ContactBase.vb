@@ -180,13 +180,13 @@ Public Class ContactBase
         Dim AccountID As Long = 0
         Dim BtnReply As BW2Browser.Forms.MessageBoxButton
         ' In a multi-action, only the first item shows the browse dialog. The choice is stored in
-        ' CustomData and marked with Reserved1, so later items reuse it without asking. Cancel or
+        ' CustomData and marked with YesToAll, so later items reuse it without asking. Cancel or
         ' no selection cancels the whole run.
-        If (ActionCallerInfo.MultiActionAnswer <> BW2Browser.Forms.MessageBoxButton.Cancel) Then
+        If (ActionCallerInfo.MultiActionAnswer <> BW2Browser.Forms.MessageBoxButton.YesToAll) Then
             AccountID = Browse("ac83260e-4585-4df0-bc37-8c90649a4e27", 0, "", "", BtnReply)
             If (BtnReply = BW2Browser.Forms.MessageBoxButton.Ok AndAlso AccountID <> 0) Then
                 ActionCallerInfo.CustomData("Account_ID") = AccountID
-                ActionCallerInfo.MultiActionAnswer = BW2Browser.Forms.MessageBoxButton.Cancel
+                ActionCallerInfo.MultiActionAnswer = BW2Browser.Forms.MessageBoxButton.YesToAll
             Else
                 ActionCallerInfo.MultiActionAnswer = BW2Browser.Forms.MessageBoxButton.Cancel
                 Return
@@ -195,7 +195,7 @@ Public Class ContactBase
             AccountID = CLng(ActionCallerInfo.CustomData("Account_ID"))
         End If
 
-        If (ActionCallerInfo.MultiActionAnswer <> BW2Browser.Forms.MessageBoxButton.Cancel) Then
+        If (ActionCallerInfo.MultiActionAnswer <> BW2Browser.Forms.MessageBoxButton.YesToAll) Then
             Return
         End If
 

@@ -137,7 +137,7 @@ Namespace Purchase.Documents
                 If Menus("Release").Enabled Then
                     MsgRes = MsgBox("SaveDiscardChangesCancel", "Save", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNoCancel, , "Save;DiscardChanges;Cancel")
                 Else
-                    MsgRes = MsgBox("DiscardChangesCancel", , MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, , "DiscardChanges;Cancel")
+                    MsgRes = MsgBox("DiscardChangesCancel", , MessageBoxStyle.Question, MessageBoxButtonStyle.OKCancel, , "DiscardChanges;Cancel")
                 End If
                 Select Case MsgRes
                     Case MessageBoxButton.Yes
@@ -146,12 +146,12 @@ Namespace Purchase.Documents
                         Menus("Release").Click()
                         Me.m_cancelled = True
                         DontSave = True
-                    Case MessageBoxButton.Yes, MessageBoxButton.Cancel
+                    Case MessageBoxButton.OK, MessageBoxButton.No
                         ' Discarding deletes the whole document instead of only dropping the
                         ' edits.
                         Delete()
                         DontSave = True
-                    Case MessageBoxButton.No
+                    Case MessageBoxButton.Cancel
                         ' Aborts the close through the exception. OnClose also vetoes it once
                         ' through m_cancelled.
                         Me.m_cancelled = True

@@ -213,7 +213,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
                 If Menus("Release").Enabled = True Then
                     ReturnValue = MsgBox("SaveDiscardChangesCancel", "Save", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNoCancel, Nothing, "Save;DiscardChanges;Cancel")
                 Else
-                    ReturnValue = MsgBox("DiscardChangesCancel", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo, Nothing, "DiscardChanges;Cancel")
+                    ReturnValue = MsgBox("DiscardChangesCancel", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.OKCancel, Nothing, "DiscardChanges;Cancel")
                 End If
 
                 Select Case ReturnValue
@@ -226,7 +226,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
                             m_saving = False
                         End Try
                         DontSave = True
-                    Case MessageBoxButton.No, MessageBoxButton.Yes
+                    Case MessageBoxButton.No, MessageBoxButton.OK
                         ' Discarding a stored document deletes it, and OnDeleteItem then returns
                         ' its places; an unsaved one (ID 0) is simply not saved.
                         If ID <> 0 Then
