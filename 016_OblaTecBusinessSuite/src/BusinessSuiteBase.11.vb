@@ -280,9 +280,9 @@ Partial Public Class BusinessSuiteBase
                                                        where,
                                                        "", result, Nothing)
 
-                ' Relations are added only when the dialog returned None and at least one item was
+                ' Relations are added only when the dialog returned OK and at least one item was
                 ' picked.
-                If result = MessageBoxButton.Cancel AndAlso vals.Length > 0 Then
+                If result = MessageBoxButton.OK AndAlso vals.Length > 0 Then
                     ' Items that are already related are read up front so they are not linked a
                     ' second time.
                     Dim chk As Table = GetTable("SELECT ItemAdditionalRelation_Related_Item_ID FROM terpItemsAdditionalRelations WHERE ItemAdditionalRelation_Item_ID=" & ID)

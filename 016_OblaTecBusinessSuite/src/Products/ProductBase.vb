@@ -1137,7 +1137,7 @@ UNION
         ' The unit can change only while the product is not used anywhere that
         ' CanChangeProductUnit checks.
         If CanChangeProductUnit() Then
-            Dim style As BW2Browser.Forms.MessageBoxButton = BW2Browser.Forms.MessageBoxButton.Cancel
+            Dim style As BW2Browser.Forms.MessageBoxButton = BW2Browser.Forms.MessageBoxButton.OK
             Dim unitId As Long = Browse(Properties("Product_Unit_ID").BrowseGUID, 0, String.Empty, String.Empty, style)
             ' A browse closed with Cancel leaves the unit as it is.
             If style <> BW2Browser.Forms.MessageBoxButton.Cancel Then
