@@ -563,7 +563,7 @@ Partial Public Class BusinessSuiteBase
 
 	    BlockID = Browse(BlockBrowseGUID, 0, "", "", BrowseCaption)
 	    ' Any result other than Continue is treated as cancel.
-	    If BrowseCaption <> BW2Browser.Forms.MessageBoxButton.Yes Then Exit Sub
+	    If BrowseCaption <> BW2Browser.Forms.MessageBoxButton.OK Then Exit Sub
 
 	    If IsDescription Then
 	        TableName = "Description"
