@@ -562,7 +562,7 @@ Partial Public Class BusinessSuiteBase
 	    If Not Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(BlockBrowseGUID) Then Exit Sub
 
 	    BlockID = Browse(BlockBrowseGUID, 0, "", "", BrowseCaption)
-	    ' Any result other than Continue is treated as cancel.
+	    ' Any result other than OK is treated as cancel.
 	    If BrowseCaption <> BW2Browser.Forms.MessageBoxButton.OK Then Exit Sub
 
 	    If IsDescription Then
