@@ -2,6 +2,7 @@
 // loop, written from the callers in part 016. Called members only.
 using System;
 using System.Collections.Generic;
+using GrapeCity.ActiveReports.Data;
 using GrapeCity.ActiveReports.SectionReportModel;
 
 namespace GrapeCity.ActiveReports
@@ -105,12 +106,6 @@ namespace GrapeCity.ActiveReports
         public void Dispose() { }
     }
 
-    /// <summary>A data field of the report, set per record in FetchData.</summary>
-    public class Field
-    {
-        public string Name { get; set; }
-        public object Value { get; set; }
-    }
 
     public class FieldCollection
     {
@@ -119,5 +114,15 @@ namespace GrapeCity.ActiveReports
         public int Count => fields.Count;
         public void Add(string name) { if (!fields.ContainsKey(name)) fields[name] = new Field { Name = name }; }
         public bool Contains(string name) => name != null && fields.ContainsKey(name);
+    }
+}
+
+namespace GrapeCity.ActiveReports.Data
+{
+    /// <summary>A data field of the report, set per record in FetchData.</summary>
+    public class Field
+    {
+        public string Name { get; set; }
+        public object Value { get; set; }
     }
 }

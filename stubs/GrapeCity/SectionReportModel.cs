@@ -268,9 +268,13 @@ namespace GrapeCity.ActiveReports.SectionReportModel
         public bool CanShrink { get; set; }
     }
 
+    public enum QRCodeModel { Model1 = 1, Model2 = 2 }
+
+    public enum PDF417Type { Normal = 0, Simple = 1 }
+
     public class QRCodeOptions
     {
-        public int Model { get; set; } = 2;
+        public QRCodeModel Model { get; set; } = QRCodeModel.Model2;
         public int Version { get; set; } = -1;
         public QRCodeMask Mask { get; set; }
         public QRCodeErrorLevel ErrorLevel { get; set; } = QRCodeErrorLevel.M;
@@ -284,7 +288,7 @@ namespace GrapeCity.ActiveReports.SectionReportModel
         public int Column { get; set; } = -1;
         public int Row { get; set; } = -1;
         public int ErrorLevel { get; set; } = -1;
-        public int Type { get; set; }
+        public PDF417Type Type { get; set; }
     }
 
     public class Code49Options { public int Group { get; set; } public bool Grouping { get; set; } }
