@@ -539,7 +539,7 @@ WHERE {prefix}Document_ID IN ({String.Join(",", idsToCheck)})"
                 ' the whole set.
                 Dim isPeriodClosed = tables(4).GetTableRows().Any(
                 Function(row)
-                    Return Not postingPeriodPermissionsService.HasPermission(postingPeriodPermissions, CDate(row($"{prefix}Document_Date")), row($"{prefix}Document_Company_ID"), CInt(row($"{prefix}Document_CompanySite_ID")))
+                    Return Not postingPeriodPermissionsService.HasPermission(postingPeriodPermissions, CDate(row($"{prefix}Document_Date")), CLng(row($"{prefix}Document_Company_ID")), CInt(row($"{prefix}Document_CompanySite_ID")))
                 End Function)
 
                 ' A closed posting period overrides any error key found above.

@@ -24,6 +24,12 @@ namespace LumenWorks.Framework.IO.Csv
 		private bool started;
 		private long recordNumber;
 
+		/// <summary>Quotes and escapes are '"', comment lines start with '#'.</summary>
+		public CsvReader(TextReader reader, bool hasHeaders, char delimiter)
+			: this(reader, hasHeaders, delimiter, '"', '"', '#', ValueTrimmingOptions.None)
+		{
+		}
+
 		public CsvReader(TextReader reader, bool hasHeaders, char delimiter, char quote, char escape, char comment, ValueTrimmingOptions trimmingOptions)
 		{
 			this.reader = reader ?? throw new ArgumentNullException(nameof(reader));
