@@ -42,6 +42,8 @@ def read_tables(second_round=True):
         target_enum = enum
         if ":" in names:
             target_enum, names = [x.strip() for x in names.split(":", 1)]
+        if not re.fullmatch(r"\w+", target_enum):
+            continue
         for n in names.split(","):
             n = n.strip()
             if not n:
