@@ -156,7 +156,7 @@ Public Class AccountRelatedBase
             If targetBoid = Constants.Accounts.Objects.Account.Id Then
                 tartgetType = CampaignTargetType.Account
             ElseIf targetBoid = Constants.Accounts.Objects.Contact.Id Then
-                tartgetType = CampaignTargetType.Contact
+                tartgetType = CampaignTargetType.AccountContact
             Else
                 Exit Sub
             End If
@@ -206,8 +206,8 @@ Public Class AccountRelatedBase
 
     Protected Overridable Sub AddSalutationProperties()
 
-        Properties.Add(GetPersonnelLetterSalutationPropertyName(SalutationType.Letter), BusinessProperty.BusinessPropertyDataTypeEnum.dtString, True, PropertyInfo.ContentType.None, 0).MustNotSave = False
-        Properties.Add(GetPersonnelLetterSalutationPropertyName(SalutationType.Email), BusinessProperty.BusinessPropertyDataTypeEnum.dtString, True, PropertyInfo.ContentType.None, 0).MustNotSave = False
+        Properties.Add(GetPersonnelLetterSalutationPropertyName(SalutationType.Letter), BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).MustNotSave = False
+        Properties.Add(GetPersonnelLetterSalutationPropertyName(SalutationType.Email), BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0).MustNotSave = False
 
     End Sub
 
@@ -428,7 +428,7 @@ Public Class AccountRelatedBase
                     PersonnelSalutation.Properties("PersonnelSalutation_Personnel_ID").Value = Portal.User.ID
                     PersonnelSalutation.Properties("PersonnelSalutation_Item_ID").Value = ID
                 Else
-                    PersonnelSalutation = OpenItem(PersonnelSalutationID, BusinessItem.OpenStyle.OpenDynamic, Nothing)
+                    PersonnelSalutation = OpenItem(PersonnelSalutationID, BusinessItem.OpenStyle.Normal, Nothing)
                 End If
 
             End If
@@ -475,7 +475,7 @@ Public Class AccountRelatedBase
 
     End Function
 
-    <CallableAction(BusinessObjects.CallableActionMode.StartNewThread)>
+    <CallableAction(BusinessObjects.CallableActionMode.None)>
     Public Sub ShowAddress()
 
         Dim googleMapsHttpQueryService As New GoogleMapsHttpQueryService(Portal)
@@ -655,14 +655,14 @@ Public Class AccountRelatedBase
 
     End Function
 
-    <CallableAction(CallableActionMode.StartNewThread Or CallableActionMode.ShowWaitCursor)>
+    <CallableAction(CallableActionMode.None Or CallableActionMode.SharedAction)>
     Public Shared Sub SaveAsVcf(aci As ActionCallerInfo)
 
         Try
 
             ' One folder is chosen for all selected items.
             Dim folderBrowserDialog As New FolderBrowserDialog With {.ShowNewFolderButton = True}
-            If folderBrowserDialog.ShowDialog() <> DialogResult.OK Then Exit Sub
+            If folderBrowserDialog.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
             Dim actionCallerFolder As String = folderBrowserDialog.SelectedPath
 
             ' Each item is opened read-only and closed after its file is written. An exception
@@ -683,7 +683,7 @@ Public Class AccountRelatedBase
 
     End Sub
 
-    <CallableAction(CallableActionMode.StartNewThread Or CallableActionMode.ShowWaitCursor)>
+    <CallableAction(CallableActionMode.None Or CallableActionMode.SharedAction)>
     Public Shared Sub SendVcfAsAttachment(aci As ActionCallerInfo)
 
         Try
@@ -693,7 +693,7 @@ Public Class AccountRelatedBase
             Dim vCardItem As VCard = AccountsContacts.CreateVCard()
 
             ' A fresh GUID subfolder keeps files from separate calls apart.
-            Dim newFolder As String = IO.Path.Combine(AccountsContacts.Portal.TempPath, Guid.NewGuid.ToString())
+            Dim newFolder As String = IO.Path.Combine(AccountsContacts.Portal.TempPath, System.Guid.NewGuid.ToString())
             ' Read before the vCard is closed.
             Dim vCardName As String = CStr(vCardItem.Properties("VCard_Name").Value)
 

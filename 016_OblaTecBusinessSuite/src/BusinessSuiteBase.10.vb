@@ -76,19 +76,19 @@ Partial Public Class BusinessSuiteBase
                                     FillDocumentInfoFieldsWithEmptyValues(di)
                                 Else
                                     ' lAccountContactID peut etre 0, alors si un champ Declination est rempli, la salutation n'est pas negative
-                                    Dim lout As String = bi.GetLetterSalutation(lAccountID, lAccountContactID, False, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                    Dim lout As String = bi.GetLetterSalutation(lAccountID, lAccountContactID, False, SalutationType.Letter, lExtractionLanguageID)
                                     ' Each call yields four fields: False/True for the
                                     ' personnel variant, combined with the generic form
                                     ' (letter fields) or the personal form (email fields).
                                     lout = If(lout, "")
                                     AddDocumentInfoField(di, "Function_GetLetterSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, True, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, True, SalutationType.Letter, lExtractionLanguageID)
                                     lout = If(lout, "")
                                     AddDocumentInfoField(di, "Function_GetLetterSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
-                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, False, SalutationType.Personal, lExtractionLanguageID)
+                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, False, SalutationType.Email, lExtractionLanguageID)
                                     lout = If(lout, "")
                                     AddDocumentInfoField(di, "Function_GetEmailSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, True, SalutationType.Personal, lExtractionLanguageID)
+                                    lout = bi.GetLetterSalutation(lAccountID, lAccountContactID, True, SalutationType.Email, lExtractionLanguageID)
                                     lout = If(lout, "")
                                     AddDocumentInfoField(di, "Function_GetEmailSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
                                 End If
@@ -106,16 +106,16 @@ Partial Public Class BusinessSuiteBase
                                     ' priorite Personne physique
                                     If PersonnelExists AndAlso lTargetPersonnelID <> 0 Then
                                         ' Document comportant le champ Personnel_ID
-                                        Dim lout As String = bi.GetLetterSalutation(lTargetPersonnelID, False, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                        Dim lout As String = bi.GetLetterSalutation(lTargetPersonnelID, False, SalutationType.Letter, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetLetterSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, True, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, True, SalutationType.Letter, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetLetterSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, False, SalutationType.Personal, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, False, SalutationType.Email, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetEmailSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, True, SalutationType.Personal, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lTargetPersonnelID, True, SalutationType.Email, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetEmailSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
                                     Else
@@ -125,16 +125,16 @@ Partial Public Class BusinessSuiteBase
                                 Else
                                     ' Cas utilisation des revendeurs : Le contact revendeur ne doit pas etre gere par contact revendeur mais directement par la Personne physique
                                     If PersonnelContactExists Then
-                                        Dim lout As String = bi.GetLetterSalutation(lPersonnelContactID, False, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                        Dim lout As String = bi.GetLetterSalutation(lPersonnelContactID, False, SalutationType.Letter, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetLetterSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lPersonnelContactID, True, SalutationType.GenericSalutation, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lPersonnelContactID, True, SalutationType.Letter, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetLetterSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lPersonnelContactID, False, SalutationType.Personal, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lPersonnelContactID, False, SalutationType.Email, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetEmailSalutation", lout.TrimEnd(lStringTrimSeparators))
-                                        lout = bi.GetLetterSalutation(lPersonnelContactID, True, SalutationType.Personal, lExtractionLanguageID)
+                                        lout = bi.GetLetterSalutation(lPersonnelContactID, True, SalutationType.Email, lExtractionLanguageID)
                                         lout = If(lout, "")
                                         AddDocumentInfoField(di, "Function_GetEmailSalutationPersonnel", lout.TrimEnd(lStringTrimSeparators))
                                     Else
@@ -173,11 +173,11 @@ Partial Public Class BusinessSuiteBase
                         Dim lDocument_ProjectAccount As BusinessItem = Nothing
                         Dim lCampaignTargetPersonnel As BusinessItem = Nothing
                         Try
-                            lDocument_ProjectAccount = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(lDocument_ProjectAccountID, BusinessItem.OpenStyle.DefaultOnError)
+                            lDocument_ProjectAccount = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(lDocument_ProjectAccountID, BusinessItem.OpenStyle.Normal)
                             If lDocument_ProjectAccount IsNot Nothing Then
                                 Dim lCampaignTargetPersonnelID As Long = CLng(lDocument_ProjectAccount.Properties("CampaignTarget_Personnel_ID").Value)
                                 If lCampaignTargetPersonnelID <> 0 Then
-                                    lCampaignTargetPersonnel = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(lCampaignTargetPersonnelID, BusinessItem.OpenStyle.DefaultOnError)
+                                    lCampaignTargetPersonnel = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(lCampaignTargetPersonnelID, BusinessItem.OpenStyle.Normal)
                                     If TypeOf lCampaignTargetPersonnel Is BusinessSuiteBase Then
                                         Dim lout As String = CType(lCampaignTargetPersonnel, BusinessSuiteBase).GetMailingAddress()
                                         lout = Replace(lout, vbCrLf, vbVerticalTab) ' Replace CrLf by VerticalTab
@@ -298,7 +298,7 @@ Partial Public Class BusinessSuiteBase
                 ' All related items are opened in one call. Entries that could not be opened
                 ' are Nothing and are skipped.
                 Dim lids() As Long = GetDocumentRelatedItemIDs(di, ldids_TableNames)
-                Dim lbis() As BusinessItem = di.BItem.Portal.OpenItems(lids, ldids_TableNames, BusinessItem.OpenStyle.DefaultOnError, Nothing, Nothing)
+                Dim lbis() As BusinessItem = di.BItem.Portal.OpenItems(lids, ldids_TableNames, BusinessItem.OpenStyle.Normal, Nothing, Nothing)
                 Try
                     For i As Int32 = 0 To lbis.GetUpperBound(0)
                         Dim lbi As BusinessItem = lbis(i)
@@ -308,7 +308,7 @@ Partial Public Class BusinessSuiteBase
                     Next
                 Finally
                     ' The related items are closed even if filling their properties throws.
-                    di.BItem.Portal.CloseItems(lbis, Nothing)
+                    di.BItem.Portal.CloseItems(lbis, pi:=Nothing)
                 End Try
             End If
 
@@ -337,7 +337,7 @@ Partial Public Class BusinessSuiteBase
             ' column names are spelled.
             Dim lhtValues As New Hashtable
             For lCount As Int32 = 0 To di.Table.Columns.Count - 1
-                lhtValues(di.Table.Columns(lCount).Name) = di.Table.GetValue(0, lCount)
+                lhtValues(di.Table.Columns.Column(lCount).Name) = di.Table.GetValue(0, lCount)
             Next
 
             If lhtValues.Count = 0 Then Return txt
@@ -421,7 +421,7 @@ Partial Public Class BusinessSuiteBase
 
         ' Handlers are chosen per table and column by the BOGuid of the target item, not of
         ' this item.
-        Dim lNewGuid As Nortavex.Business.Common.BOGuid = Portal.GetItemBOGUID(NewItemID)
+        Dim lNewGuid As String = Portal.GetItemBOGUID(NewItemID)
 
         Using lDBScript As OblaTec.BW2Browser.Database.DBScript = Portal.CreateDBScript()
             ' All UPDATEs and handler commands go into one script with a single transaction,
@@ -436,7 +436,7 @@ Partial Public Class BusinessSuiteBase
 
                 Dim listHandlers As List(Of IMoveRelationHandler) = (
                     From handler In Nortavex.ContainerFactory.GetItem(Of IEnumerable(Of IMoveRelationHandler))()
-                    Where handler.CanExecuteFor(lNewGuid, lTableName, lColumnName)).ToList()
+                    Where handler.IsApplicable(lNewGuid, lTableName, lColumnName)).ToList()
 
                 ' Columns that GetRowIndex finds in the primary-key list are skipped, so
                 ' neither handlers nor the UPDATE rewrite them.
@@ -508,7 +508,7 @@ Partial Public Class BusinessSuiteBase
         End If
     End Sub
 
-    <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.Normal)> _
+    <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)> _
     Public Overridable Sub MoveRelationsTo()
         ' Browses items of the same business object, with no start value and no restriction.
         MoveRelationsTo(Me.BusinessObject.GUID, 0, "", "")
@@ -541,7 +541,7 @@ Partial Public Class BusinessSuiteBase
     Private Shared Function AreCommentsAvailable(ByVal ID As Long, ByVal BOInfo As BusinessObjectInfo) As Boolean
         ' Comments only apply to property-type objects, and never to the Comment object
         ' itself.
-        Return BOInfo.Type = BusinessObjectInfo.ObjectType.PropertyType AndAlso
+        Return BOInfo.Type = BusinessObjectInfo.ObjectType.Databound AndAlso
                BOInfo.GUID <> Nortavex.Business.Constants.Common.Objects.Comment.Guid
     End Function
 

@@ -22,13 +22,13 @@ Partial Public Class BusinessSuiteBase
 
         Dim dummy As MessageBoxButton
         Dim ids() As Long
-        ids = Me.BrowseMultiSelect(OblaTec.BW2Browser.BusinessObjects.Constants.BusinessObjects.Document.Guid)
+        ids = Me.BrowseMultiSelect(Nortavex.Business.Constants.DocumentManagement.Objects.Document.Guid)
 
         If dummy <> MessageBoxButton.Cancel AndAlso ids.Length > 0 Then
             ' Existing links are read once, before the loop. Ids that already have a link row
             ' are skipped, and existing links are left unchanged.
-            Dim t As Table = Me.Portal.GetTable(sql:="SELECT DocumentLink_Document_ID FROM terpDocumentsLinks WHERE DocumentLink_Item_ID=" & Me.ID)
-            Dim documentLinkBOID As Long = Me.Portal.GetItemIDbyGUID(OblaTec.BW2Browser.BusinessObjects.Constants.BusinessObjects.DocumentLink.Guid)
+            Dim t As Table = Me.Portal.GetTable("SELECT DocumentLink_Document_ID FROM terpDocumentsLinks WHERE DocumentLink_Item_ID=" & Me.ID)
+            Dim documentLinkBOID As Long = Me.Portal.GetItemIDbyGUID(Nortavex.Business.Constants.DocumentManagement.Objects.DocumentLink.Guid)
 
             Using dbscript As OblaTec.BW2Browser.Database.DBScript = Me.Portal.CreateDBScript
                 ' Every copy and link for this selection goes into one transaction. Nothing is
@@ -86,13 +86,13 @@ Partial Public Class BusinessSuiteBase
         End If
     End Sub
 
-    <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.CaptionAndPicture)>
+    <OblaTec.BW2Browser.BusinessObjects.CallableAction(OblaTec.BW2Browser.BusinessObjects.CallableActionMode.None)>
     Public Sub ArchiveAttachments()
         ' An unsaved item (ID 0) cannot have document links.
         If Me.ID = 0 Then Return
         ' Only attachment documents that are not yet archived and are linked to this item are
         ' picked up.
-        Dim t As OblaTec.BW2Browser.Tools.Table = Me.Portal.GetTable(sql:="SELECT Document_ID FROM terpDocuments WHERE Document_IsArchived = 0 AND Document_IsAttachment = 1 AND EXISTS (SELECT 1 FROM terpDocumentsLinks WHERE DocumentLink_Document_ID = Document_ID AND DocumentLink_Item_ID = " & Me.ID & ")")
+        Dim t As OblaTec.BW2Browser.Tools.Table = Me.Portal.GetTable("SELECT Document_ID FROM terpDocuments WHERE Document_IsArchived = 0 AND Document_IsAttachment = 1 AND EXISTS (SELECT 1 FROM terpDocumentsLinks WHERE DocumentLink_Document_ID = Document_ID AND DocumentLink_Item_ID = " & Me.ID & ")")
         If t.RowCount = 0 Then Return
         Dim documentIDs As New List(Of Long)
         For i = 0 To t.RowCount - 1
@@ -107,7 +107,7 @@ Partial Public Class BusinessSuiteBase
             ' is only queued here and archiving happens when the job engine runs it. A new
             ' GUID key makes every call a separate job.
             parameters("DocumentIDs") = String.Join(",", documentIDs)
-            JobEngine.JobEngine.AddJobToDBScript(DBScript:=dbs, JobType:="ArchiveDocuments", JobKey:=Guid.NewGuid.ToString, Parameters:=parameters)
+            OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(DBScript:=dbs, JobType:="ArchiveDocuments", JobKey:=System.Guid.NewGuid.ToString, Parameters:=parameters)
             dbs.Execute()
         End Using
     End Sub
@@ -126,7 +126,7 @@ Partial Public Class BusinessSuiteBase
 
         ' Only data-bound business objects can be saved. Any other type throws instead of
         ' returning False.
-        If Me.BusinessObject.Type = OblaTec.BW2Browser.Infos.BusinessObjectInfo.ObjectType.BusinessObject Then
+        If Me.BusinessObject.Type = OblaTec.BW2Browser.Infos.BusinessObjectInfo.ObjectType.Databound Then
             'Save the current object before adding the document
             If Me.ID = 0 Then
                 Try
@@ -166,7 +166,7 @@ Partial Public Class BusinessSuiteBase
     End Sub
 
     Protected Overrides Sub OnSaveInternal(dbs As OblaTec.BW2Browser.Database.DBScript, propertyResolver As System.Collections.Hashtable)
-        If Me.BusinessObject.IsCustomizable AndAlso Me.BusinessObject.ExportStyle = OblaTec.BW2Browser.Infos.BusinessObjectInfo.ExportDataStyle.Customizing AndAlso Me.BusinessObject.BusinessSolutionGUID <> "bb6a8a90-5d25-401f-98dc-68c6ee5fafa5" Then
+        If Me.BusinessObject.IsCustomizable AndAlso Me.BusinessObject.ExportStyle = OblaTec.BW2Browser.Infos.BusinessObjectInfo.ExportDataStyle.OptionalImport AndAlso Me.BusinessObject.BusinessSolutionGUID <> "bb6a8a90-5d25-401f-98dc-68c6ee5fafa5" Then
             If Not Me.BusinessObject.IsNative AndAlso Not Me.isImport Then    'Do not add customization spec, for example, for terpControlPersistence created in_DeployDocuments from recycling bin
                 ' The override setting record is queued only on the first save, into the same
                 ' DBScript as the item itself.
@@ -253,7 +253,7 @@ Partial Public Class BusinessSuiteBase
                 ' write check. A result of 0 means the item's own row was filtered out by that
                 ' security template.
                 Dim sqlresults As Object() = Me.Portal.GetSQLValues(New String() {sqlread, sqlwrite})
-                If Me.m_OpenStyle = BusinessItem.OpenStyle.ReadOnly Then
+                If Me.m_OpenStyle = BusinessItem.OpenStyle.OpenReadOnly Then
                     'Check if read permission is OK.
                     'The object can be opened in read only mode if we have write access but in this case must show the current version but not the predecessor.
                     If CLng(sqlresults(0)) = 0 Then
@@ -273,7 +273,7 @@ Partial Public Class BusinessSuiteBase
                             Throw New OblaTec.BW2Global.BW2SecurityException("No read permission")
                         Else
                             Me.Portal.Trace.Log("No write permission. Open business object in read only mode.", Me)
-                            Me.m_OpenStyle = BusinessItem.OpenStyle.ReadOnly
+                            Me.m_OpenStyle = BusinessItem.OpenStyle.OpenReadOnly
                             Me.ReadOnly = True
                         End If
                     End If
@@ -295,7 +295,7 @@ Partial Public Class BusinessSuiteBase
     Public Shared Sub OnAddActionsMenu(ByVal sharedactions As OblaTec.BW2Browser.BusinessObjects.SharedActions, ByVal ItemID As Long, ByVal boi As OblaTec.BW2Browser.Infos.BusinessObjectInfo)
         AddReportActions(SharedActions:=sharedactions)
         AddTemplateActions(SharedActions:=sharedactions, BOInfo:=boi)
-        AddCreateLinkActions(SharedActions:=sharedactions, BOInfo:=boi)
+        AddCreateLinkActions(SharedActions:=sharedactions, boi:=boi)
         AddIdentifierActions(SharedActions:=sharedactions, ItemID:=ItemID, BOInfo:=boi)
         AddAdditionalRelationsActions(SharedActions:=sharedactions, ItemID:=ItemID, BOInfo:=boi)
 

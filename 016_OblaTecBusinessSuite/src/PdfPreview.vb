@@ -78,8 +78,8 @@ Public Class PdfPreview
 
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
-        Properties.Add("Runtime_Document_ID", Constants.Reference, True)
-        Properties.Add("Runtime_File_Path", Constants.Text, True)
+        Properties.Add("Runtime_Document_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
+        Properties.Add("Runtime_File_Path", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
     End Sub
 
 
@@ -88,7 +88,7 @@ Public Class PdfPreview
             If Me.DocumentId <> 0 Then
                 Dim fileDocument As Documents.FileDocument = Nothing
                 Try
-                    fileDocument = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(Me.DocumentId, BusinessItem.OpenStyle.View, Nothing)
+                    fileDocument = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(Me.DocumentId, BusinessItem.OpenStyle.OpenReadOnly, Nothing)
                     m_DocumentFilePathForPreview = fileDocument.GetDocumentCopy()
                 Finally
                     ' Closed in Finally, so the opened document is released even when making the

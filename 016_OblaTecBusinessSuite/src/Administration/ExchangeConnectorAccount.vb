@@ -11,6 +11,7 @@ Imports OblaTec.BW2Browser.Infos
 Imports OblaTec.BW2Browser.Tools
 Imports Nortavex
 Imports Nortavex.Connectivity.Exchange
+Imports Nortavex.Diagnostics.Extensions
 
 Namespace Administration
 
@@ -63,8 +64,8 @@ Namespace Administration
 
             ' These hold the connector's encrypted secret and salt so that DecryptPasswordProperty
             ' can read them by property name in Authorize.
-            Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
-            Properties.Add("Runtime_ExternalConnector_PasswordSalt", BusinessProperty.BusinessPropertyDataTypeEnum.Money, True)
+            Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+            Properties.Add("Runtime_ExternalConnector_PasswordSalt", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 
             ' A new account starts inactive. It takes the parent connector's mode if the parent
             ' has that property, otherwise ExchangeServer. Existing accounts get their mode in
@@ -76,7 +77,7 @@ Namespace Administration
                 If Parent IsNot Nothing AndAlso Parent.Properties.Exists("ExternalConnectorExchange_AuthorizationMode") Then
                     AuthorizationMode = CType(Parent.Properties("ExternalConnectorExchange_AuthorizationMode").Value, ExchangeAuthorizationMode)
                 Else
-                    AuthorizationMode = ExchangeAuthorizationMode.ExchangeServer
+                    AuthorizationMode = ExchangeAuthorizationMode.Basic
                 End If
             End If
 
@@ -127,9 +128,9 @@ Namespace Administration
             ' it from the authorization result.
             Host.Page("AuthContainer", "OAuth2Page").Visible = AuthorizationMode = ExchangeAuthorizationMode.OAuth2
 
-            Host.Page("AuthContainer", "UsernamePage").Visible = AuthorizationMode = ExchangeAuthorizationMode.ExchangeServer
+            Host.Page("AuthContainer", "UsernamePage").Visible = AuthorizationMode = ExchangeAuthorizationMode.Basic
 
-            Properties("ExternalConnectorUser_Username").RequiresValue = AuthorizationMode = ExchangeAuthorizationMode.ExchangeServer
+            Properties("ExternalConnectorUser_Username").RequiresValue = AuthorizationMode = ExchangeAuthorizationMode.Basic
 
         End Sub
 
@@ -209,7 +210,7 @@ Namespace Administration
 
                             Dim paramValues As New List(Of Object)
                             For j As Integer = 0 To tb.Columns.Count - 1
-                                Dim colName As String = tb.Columns(j).Name
+                                Dim colName As String = tb.Columns.Column(j).Name
 
                                 ' Each key column adds "name = @n", with n counting from 1. " AND
                                 ' " goes only between conditions, e.g. "... WHERE
@@ -291,7 +292,7 @@ Namespace Administration
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.UserMode)>
+        <CallableAction(CallableActionMode.Interactive)>
         Public Async Sub Authorize()
 
             ' Saving first gives a new account the ID that is passed to the authorization.
@@ -349,19 +350,19 @@ Namespace Administration
                 ' check in OnBeforeSave applies.
                 Save()
 
-                MsgBox("SuccessfullyAuthorized", "Prime", MessageBoxStyle.MsgInformation)
+                MsgBox("SuccessfullyAuthorized", "Prime", MessageBoxStyle.Information)
 
             Catch ex As LocalizableException
 
                 ExchangeConnector.ts.Error(ex, "Failed to authorize in Exchange account")
-                MsgBox(LocalizableMessageTranslator.Translate(ex.LocalizableMessage), "Prime", MessageBoxStyle.MsgInformation)
+                MsgBox(LocalizableMessageTranslator.Translate(ex.LocalizableMessage), "Prime", MessageBoxStyle.Information)
 
             Catch ex As OperationCanceledException
                 'Ignore
             Catch ex As Exception
 
                 ExchangeConnector.ts.Error(ex, "Failed to authorize in Exchange account")
-                MsgBox(ex.Message, "Prime", MessageBoxStyle.MsgInformation)
+                MsgBox(ex.Message, "Prime", MessageBoxStyle.Information)
 
             End Try
 

@@ -98,7 +98,7 @@ Public Class DocumentBase
 			Dim Fields As IDictionary = New Dictionary(Of String, Object)(StringComparer.InvariantCultureIgnoreCase)
 
 			Fields("Filename") = fullfilename
-			If (Me.MsgBox("BlockedFileAccessRequest", "FileAccess", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKCancelDefaultCancel, Fields, "ContinueAnyway;Cancel") = MessageBoxButton.Cancel) Then
+			If (Me.MsgBox("BlockedFileAccessRequest", "FileAccess", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OkCancel_DefaultCancel, Fields, "ContinueAnyway;Cancel") = MessageBoxButton.Cancel) Then
 				Dim innerException As New BW2SecurityException(Me.GetCaptionByKey("FileAccessBlockedFor"))
 				innerException.TranslationItem("Filename") = fullfilename
 				Throw New OblaTec.BW2Browser.BusinessObjects.BW2CancelledException(Me.GetCaptionByKey("UserDeniedAccess"), innerException)
@@ -106,7 +106,7 @@ Public Class DocumentBase
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Sub SetSecurity()
 		Dim OwnerID As Int64 = Properties("Document_Personnel_ID").ValueAsInt64
 
@@ -180,8 +180,8 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Return (Me.Portal.User.IsAdmin OrElse ownerId = Me.Portal.User.ID)
 	End Function
 
-	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub SaveCopyAs()
+	<CallableAction(CallableActionMode.OpenForWrite)>
+	Public Overridable Sub SaveCopyAs() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SaveCopyAs
 		Dim fullfilename As String = ""
 
 		Try
@@ -214,12 +214,12 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' <summary>
 	''' Checkout document and change state
 	''' </summary>
-	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub CheckOut()
+	<CallableAction(CallableActionMode.OpenForWrite)>
+	Public Overridable Sub CheckOut() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.CheckOut
 		Try
 			Me.CheckAccess(Me.DisplayFilename)
 		Catch ex As Exception When Me.Application.Interactive AndAlso (Me.Silent = False) AndAlso (Me.SuppressSubRequests = False)
-			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 			Exit Sub
 		End Try
@@ -227,12 +227,12 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Try
 			Me.CheckWriteAccess()
 		Catch ex As Exception When Me.Application.Interactive AndAlso (Me.Silent = False) AndAlso (Me.SuppressSubRequests = False)
-			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 			Exit Sub
 		End Try
 		If (IsSerialLetter() AndAlso IsSerialLetterDocumentOpened()) Then
-			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			Exit Sub
 		End If
 		' The lock fields are set in memory first. They are saved only after the download
@@ -308,10 +308,10 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' <summary>
 	''' perform the actual user choice, and can also be used if no user choice is requested
 	''' </summary>
-	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub EditDocument()
+	<CallableAction(CallableActionMode.OpenForWrite)>
+	Public Overridable Sub EditDocument() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.EditDocument
 		If (IsSerialLetter() AndAlso IsSerialLetterDocumentOpened()) Then
-			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			Exit Sub
 		End If
 
@@ -328,7 +328,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			' through to the "LockedOnOtherMachine" message.
 			If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 				If Not File.Exists(GetLocalCheckoutFileName()) Then
-					Me.MsgBox("NoLocalDocumentAvailable", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+					Me.MsgBox("NoLocalDocumentAvailable", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 					Exit Sub
 				End If
 
@@ -356,27 +356,27 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				End If
 			Else
 				If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID) Then
-					Me.MsgBox("LockedOnOtherMachine", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+					Me.MsgBox("LockedOnOtherMachine", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 					Exit Sub
 				Else
 					Dim Fields As IDictionary = New Dictionary(Of String, Object)(StringComparer.InvariantCultureIgnoreCase)
 
 					Fields("UserName") = Portal.Cache.GetItemTextMedium(CLng(Properties("Document_Lock_User_ID").Value))
-					Me.MsgBox("LockedByOtherUser", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Fields, "")
+					Me.MsgBox("LockedByOtherUser", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Fields, "")
 				End If
 			End If
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.m_readonly)>
-	Public Overridable Sub PrintDocument()
+	<CallableAction(CallableActionMode.OpenReadOnly)>
+	Public Overridable Sub PrintDocument() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.PrintDocument
 		WriteDocumentProtocol(DocumentActionType.Print)
 
 		OpenDocument(Me.GetDocumentCopy(), "print")
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub RestoreFromArchive()
 		' Restoring is queued as a background job instead of being done here. Nothing happens when
 		' the document is not archived.
@@ -392,13 +392,13 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				para("UserID") = Portal.User.ID
 				para("Action") = "restore"
 
-				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", Guid.NewGuid.ToString(), para, 0L, "")
+				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", System.Guid.NewGuid.ToString(), para, 0L, "")
 				dbs.Execute()
 			End Using
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.m_order)>
+	<CallableAction(CallableActionMode.SharedAction)>
 	Public Shared Sub ArchiveDocuments(aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
 		If aci.RelatedItemIDRange.Length > 0 Then
 			' Show warning msg
@@ -425,7 +425,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				para("UserID") = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID
 				para("Action") = "archive"
 
-				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", Guid.NewGuid.ToString(), para, 0L, "")
+				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", System.Guid.NewGuid.ToString(), para, 0L, "")
 				dbs.Execute()
 			End Using
 			loopCount += modCount
@@ -434,12 +434,12 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' <summary>
 	''' Checkin document and release the lock
 	''' </summary>
-	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub CheckIn()
+	<CallableAction(CallableActionMode.OpenForWrite)>
+	Public Overridable Sub CheckIn() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.CheckIn
 		' Check-in needs the lock by this user on this machine, plus the checked-out file on disk.
 		If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 			If Not File.Exists(GetLocalCheckoutFileName()) Then
-				Me.MsgBox("NoLocalDocumentAvailable", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+				Me.MsgBox("NoLocalDocumentAvailable", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				Exit Sub
 			End If
 			Try
@@ -453,19 +453,19 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			End Try
 		Else
 			If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID) Then
-				Me.MsgBox("LockedOnOtherMachine", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+				Me.MsgBox("LockedOnOtherMachine", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			Else
 				Dim Fields As IDictionary = New Dictionary(Of String, Object)(StringComparer.InvariantCultureIgnoreCase)
 
 				Fields("UserName") = Portal.Cache.GetItemTextMedium(CLng(Properties("Document_Lock_User_ID").Value))
-				Me.MsgBox("LockedByOtherUser", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Fields, "")
+				Me.MsgBox("LockedByOtherUser", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Fields, "")
 			End If
 		End If
 
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub UndoCheckOut()
+	<CallableAction(CallableActionMode.OpenForWrite)>
+	Public Overridable Sub UndoCheckOut() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.UndoCheckOut
 		If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 		Else
 			If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID) Then
@@ -485,7 +485,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			End If
 		End If
 
-		Dim result As MessageBoxButton = Me.MsgBox("UndoCheckOutConfirmationQuestion", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.OKCancelDefaultCancel, Nothing, "")
+		Dim result As MessageBoxButton = Me.MsgBox("UndoCheckOutConfirmationQuestion", "Prime", MessageBoxStyle.Question, MessageBoxButtonStyle.OkCancel_DefaultCancel, Nothing, "")
 
 		If (result = MessageBoxButton.OK) Then
 			SetReadWrite()
@@ -518,8 +518,8 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
-	Public Overridable Sub CheckInAndContinue()
+	<CallableAction(CallableActionMode.OpenForWrite)>
+	Public Overridable Sub CheckInAndContinue() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.CheckInAndContinue
 		Try
 			PutFile(False)
 		Catch ex As OblaTec.BW2Browser.BusinessObjects.BW2CancelledException
@@ -527,14 +527,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub CopyDocument()
-		WriteDocumentProtocol(DocumentActionType.Duplicate)
+		WriteDocumentProtocol(DocumentActionType.Copy)
 		Dim docItemId = documentService.Value.CopyDocument(Me)
-		Me.OpenItem(docItemId.Guid, BusinessItem.OpenStyle.Default).Show()
+		Me.OpenItem(docItemId.Guid, BusinessItem.OpenStyle.Normal).Show()
 	End Sub
 
-	<CallableAction(CallableActionMode.m_order)>
+	<CallableAction(CallableActionMode.SharedAction)>
 	Public Shared Sub SendToEmailRecipient(aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
 		Dim emailItem As BusinessItem = Nothing
 		Try
@@ -550,8 +550,8 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				dbs.AddBeginTransaction()
 				dbs.AddCommitAllTransactionsOnExecute()
 				For Each documentId In aci.RelatedItemIDRange
-					Using doc As FileDocument = CType(OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(documentId, BusinessItem.OpenStyle.Hidden, Nothing), FileDocument)
-						Dim protocolitem = New DocumentProtocol With {.DocumentId = doc.ID, .DocumentActionType = DocumentActionType.SendToEmail, .UserId = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, .IsAccountingSourceDocument = doc.IsAccountingSourceDocument, .IsAttachment = doc.IsAttachment}
+					Using doc As FileDocument = CType(OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(documentId, BusinessItem.OpenStyle.Normal, Nothing), FileDocument)
+						Dim protocolitem = New DocumentProtocol With {.DocumentId = doc.ID, .DocumentActionType = DocumentActionType.SendByEmail, .UserId = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, .IsAccountingSourceDocument = doc.IsAccountingSourceDocument, .IsAttachment = doc.IsAttachment}
 						' The protocol entry is not written through dbs.
 						protocolLogService.SaveLog(protocolitem)
 						Dim filePathCopy As String = doc.GetFileCopy()
@@ -575,7 +575,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	<CallableAction(CallableActionMode.m_hidden)>
+	<CallableAction(CallableActionMode.None)>
 	Public Sub UpdateThumbnail()
 		If (ImageHelper.IsImageFileExtension(Me.Extension)) Then
 			TrySetThumbnail(GetBytes())
@@ -586,7 +586,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Try
 			' Images are fitted into 150x100 in their own format. A resize failure is logged and
 			' leaves the old thumbnail in place.
-			Dim imageData = Nortavex.ContainerFactory.GetItem(Of IPictureResizingService)(Nothing).Resize(b, 150, 100, PictureResizingMode.Fit, ImageFormatMode.LeaveTypeEqual)
+			Dim imageData = Nortavex.ContainerFactory.GetItem(Of IPictureResizingService)(Nothing).Resize(b, 150, 100, PictureResizingMode.ResizeToTarget, ImageFormatMode.KeepOriginalImageFormat)
 
 			If (Not imageData Is Nothing) Then
 				Properties("Document_ThumbnailData").Value = imageData
@@ -620,7 +620,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			End If
 
 		End If
-		Properties.Add("Document_AttachmentOf_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.dtpArray, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.cttArray, 0)
+		Properties.Add("Document_AttachmentOf_Item_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tArrayOfLong, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0)
 		MyBase.OnCreate()
 
 		If (Me.ID = 0) Then
@@ -828,9 +828,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	Protected Overrides Sub OnPropertyValidate(sender As OblaTec.BW2Browser.BusinessObjects.BusinessProperty, ByRef NewValue As Object, ByRef cancel As Boolean)
 		If (sender.Name = "Document_Name" OrElse sender.Name = "Document_Type") Then
-			NewValue = StringFunctions.CleanFilename(CStr(NewValue))
+			NewValue = Common.StringFunctions.CleanFilename(CStr(NewValue))
 		ElseIf (sender.Name = "Document_Type") Then
-			NewValue = StringFunctions.CleanFilename(CStr(NewValue))
+			NewValue = Common.StringFunctions.CleanFilename(CStr(NewValue))
 
 		End If
 		MyBase.OnPropertyValidate(sender, NewValue, cancel)
@@ -859,7 +859,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End If
 
 		If (Me.ID <> 0 AndAlso Properties("Document_Lock_User_ID").HasChanged) Then
-			Me.PostServerEvent(dbs, ServerEventEnum.evsClientLockChanged, Long.MaxValue, Long.MaxValue, "")
+			Me.PostServerEvent(dbs, ServerEventEnum.LockEvent, Long.MaxValue, Long.MaxValue, "")
 		End If
 
 		If (Portal.User.IsAPIUser) Then
@@ -901,7 +901,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			' hash row is updated using the resolved ID of the new document, and the temp file is
 			' removed whatever happens.
 			If m_filenameToAdd <> "" Then
-				Dim nguid As String = Guid.NewGuid.ToString()
+				Dim nguid As String = System.Guid.NewGuid.ToString()
 				Dim sourceFilename As String = m_filenameToAdd
 				Dim nguidFilename As String = GetLocalTempFileName(nguid)
 
@@ -931,7 +931,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Dim t As Table = GetTable("SELECT DocumentLink_Item_ID, Item_BOID FROM terpDocumentsLinks, tbw2Items WHERE Item_ID=DocumentLink_Item_ID AND DocumentLink_Document_ID=" & ID)
 
 			For loopCount As Integer = 0 To t.RowCount - 1
-				Portal.PostServerEvent(dbs, ServerEventEnum.evsClientMutation, CLng(t.GetValue(loopCount, 0)), CLng(t.GetValue(loopCount, 1)), Long.MaxValue, Long.MaxValue, "", "")
+				Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, CLng(t.GetValue(loopCount, 0)), CLng(t.GetValue(loopCount, 1)), Long.MaxValue, Long.MaxValue, "", "")
 			Next
 		End If
 	End Sub
@@ -1046,9 +1046,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	Public Shared Sub OnDeleteItem(ItemID As Long, BOI As OblaTec.BW2Browser.Infos.BusinessObjectInfo, DeleteInfo As OblaTec.BW2Browser.DeleteInfo)
 		DeleteInfo.AdditionalDBScript.AddSelect("HCE", "SELECT Document_Item_ID FROM terpDocuments WHERE Document_ID=" & ItemID & " AND Document_ProjectAccount_ID IS NOT NULL")
-		DeleteInfo.AdditionalDBScript.AddIf(DBCondition.XIsTrue, "HCE")
+		DeleteInfo.AdditionalDBScript.AddIf(DBCondition.NonEmpty, "HCE")
 
-		BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.evsClientDeleted, "[{ResultSet.HCE.Document_Item_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
+		BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.DeleteEvent, "[{ResultSet.HCE.Document_Item_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
 		DeleteInfo.AdditionalDBScript.AddEndIf()
 
 		If CLng(DeleteInfo.CustomItem("Attachment(" & ItemID & ").Parent_Item_ID")) <> 0 Then
@@ -1076,7 +1076,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Dim origTable As Table = t(0)
 
 		If (ItemID <> 0 AndAlso CLng(origTable.GetValue("Document_Lock_User_ID")) <> 0) Then
-			DeleteInfo.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.evsClientLockChanged, ItemID, BOI.ID, DeleteInfo.Portal.User.ID, Long.MaxValue, "", "")
+			DeleteInfo.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.LockEvent, ItemID, BOI.ID, DeleteInfo.Portal.User.ID, Long.MaxValue, "", "")
 		End If
 
 		Dim IsAttachment As Boolean = CBool(t(0).GetValue(0, "Document_IsAttachment"))
@@ -1088,7 +1088,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			DeleteInfo.AddSQL("UPDATE terpDocuments SET Document_RecycleBin=1,Document_RecycleBinDate=getdate(),Document_RecycleBin_User_ID=" & BOI.Portal.User.ID & ",Document_Lock_User_ID=NULL,Document_Lock_Computer=NULL,Document_Lock_Date=NULL WHERE Document_ID=" & ItemID)
 			'Add mutation
 			DeleteInfo.AdditionalDBScript.AddWriteMutation(CStr(ItemID), BOI.ID)
-			DeleteInfo.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.evsClientMutation, ItemID, BOI.ID, DeleteInfo.Portal.User.ID, Long.MaxValue, "", "")
+			DeleteInfo.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.UpdateEvent, ItemID, BOI.ID, DeleteInfo.Portal.User.ID, Long.MaxValue, "", "")
 			DeleteInfo.DeleteLater(ItemID, BOI.ID)
 		Else
 			' Archived documents also queue a job to remove the archive copy.
@@ -1097,7 +1097,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				parameters("ItemGuid") = DeleteInfo.Portal.GetItemGUIDbyID(ItemID)
 				parameters("Action") = "delete"
 
-				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(DeleteInfo.AdditionalDBScript, "ArchiveDocuments", Guid.NewGuid.ToString(), parameters, 0L, "")
+				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(DeleteInfo.AdditionalDBScript, "ArchiveDocuments", System.Guid.NewGuid.ToString(), parameters, 0L, "")
 			End If
 			' The stored file is removed only after the database delete has been performed. The
 			' handler removes itself so it runs exactly once.
@@ -1119,20 +1119,20 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				If (CLng(sharedactions.GetValueFromSource(ItemID, "Document_Personnel_ID")) = boi.Portal.User.ID OrElse boi.Portal.User.IsAdmin) Then
 					Dim PropertyChangeInfos() As OblaTec.BW2Browser.Tools.PropertyChangeActionInfo =
 					  {
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.etmCurrentUserGroupsFirst, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
 						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.DimensionsOnly, False),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.DimensionsOnly, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension, False),
 						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Text, False)}
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False)}
 					sharedactions.AddPropertyChangeActions(mi, ItemID, boi, PropertyChangeInfos)
 				Else
 					Dim PropertyChangeInfos() As OblaTec.BW2Browser.Tools.PropertyChangeActionInfo =
 					  {
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.DimensionsOnly, False),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.DimensionsOnly, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension, False),
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension, False),
 						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Text, False)}
+						New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False)}
 					sharedactions.AddPropertyChangeActions(mi, ItemID, boi, PropertyChangeInfos)
 				End If
 			End If
@@ -1215,7 +1215,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	Public Overrides Sub InvokeDefaultAction()
 		If (IsSerialLetter() AndAlso IsSerialLetterDocumentOpened()) Then
-			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			Exit Sub
 		End If
 		If (Me.IsArchived) Then
@@ -1272,10 +1272,10 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	End Function
 
-	Public Sub SetAttachedToID(id As Long)
+	Public Sub SetAttachedToID(id As Long) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SetAttachedToID
 		Me.Properties("Document_AttachmentOf_Item_ID").Value = id
 	End Sub
-	Public Sub SetAttachedToID(id As ResolveID)
+	Public Sub SetAttachedToID(id As ResolveID) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SetAttachedToID
 		Me.Properties("Document_AttachmentOf_Item_ID").Value = id
 	End Sub
 
@@ -1298,7 +1298,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Get
 	End Property
 
-	Public ReadOnly Property IsLinkedDocument As Boolean
+	Public ReadOnly Property IsLinkedDocument As Boolean Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.IsLinkedDocument
 		Get
 			Return Not Me.IsAttachment
 		End Get
@@ -1343,14 +1343,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Property
 	Public Overridable ReadOnly Property DisplayFilename As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.DisplayFilename
 		Get
-			Return If(StringFunctions.CleanFilename(Me.Name & Me.Extension), "")
+			Return If(Common.StringFunctions.CleanFilename(Me.Name & Me.Extension), "")
 		End Get
 	End Property
 	Public Overridable Function GetBytes() As Byte() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetBytes
 		Return FileManager.GetFileBytes(Me.GetDocumentCopy())
 	End Function
 
-	Public Function GetDocumentCopy() As String
+	Public Function GetDocumentCopy() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetDocumentCopy
 		' Return a filename to a file where a copy of the document is stored
 
 		Dim filename As String
@@ -1409,7 +1409,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Try
 			CheckWriteAccess()
 		Catch ex As Exception When Me.Application.Interactive AndAlso (Me.Silent = False) AndAlso (Me.SuppressSubRequests = False)
-			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 			Exit Sub
 		End Try
@@ -1420,7 +1420,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Properties("Document_Lock_Date").Value = Date.Now
 		Properties("Document_Lock_Computer").Value = System.Environment.MachineName
 	End Sub
-	<CallableAction(CallableActionMode.m_writable)>
+	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub OpenDocumentCopy() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.OpenDocumentCopy
 		CheckAccess(Me.DisplayFilename)
 		Me.OpenDocument(Me.GetDocumentCopy(), "open")
@@ -1454,7 +1454,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Application.ProgressBarProvider.ProgressBarPercent = 80
 		End If
 
-		Dim nguid As String = Guid.NewGuid.ToString
+		Dim nguid As String = System.Guid.NewGuid.ToString
 
 		sourceFilename = filename
 		nguidFilename = GetLocalTempFileName(nguid)
@@ -1560,8 +1560,8 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	Public Overridable Sub OpenDocument(filename As String, Optional verb As String = "open") Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.OpenDocument
-		If verb = "open" Then WriteDocumentProtocol(DocumentActionType.Open)
+	Public Overridable Sub OpenDocument(filename As String, Optional verb As String = "open")
+		If verb = "open" Then WriteDocumentProtocol(DocumentActionType.Read)
 		Dim fileInfo As FileInfo = New FileInfo(filename)
 		' A serial letter whose docinfo file exists next to the document is opened through Word
 		' automation instead of the shell.
@@ -1608,11 +1608,11 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 					Shell("Explorer.exe /e,/root,""" & p.StartInfo.WorkingDirectory & """,/select,""" & p.StartInfo.FileName & """", AppWinStyle.NormalFocus, False, -1)
 				End Try
 			Else
-				Me.MsgBox(ex.Message & vbNewLine & ex.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+				Me.MsgBox(ex.Message & vbNewLine & ex.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			End If
 
 		Catch ex As Exception
-			Me.MsgBox(ex.Message & vbNewLine & ex.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ex.Message & vbNewLine & ex.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 
 		End Try
 	End Sub
@@ -1657,13 +1657,13 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	End Function
 
-	Public Overridable Function GetLocalCheckoutFileName() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalCheckoutFileName
+	Public Overridable Function GetLocalCheckoutFileName() As String
 		Return Me.GetLocalCheckoutPath() & Me.DisplayFilename
 	End Function
-	Public Overridable Function GetLocalCheckoutPath() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalCheckoutPath
+	Public Overridable Function GetLocalCheckoutPath() As String
 		Return GetDocumentBasePath() & "CheckedOut\" & Me.Document_GUID & "\"
 	End Function
-	Public Overridable Function GetLocalCopyPath() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalCopyPath
+	Public Overridable Function GetLocalCopyPath() As String
 		Dim Path As String = GetDocumentBasePath() & "Copy\" & Me.Document_GUID & "\"
 		Dim f As String = If(Me.DisplayFilename, "")
 
@@ -1704,7 +1704,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End If
 	End Function
 
-	Public Overridable Function GetLocalTempFileName(AdditionalGuid As String) As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalTempFileName
+	Public Overridable Function GetLocalTempFileName(AdditionalGuid As String) As String
 		Dim Path As String
 		Path = GetDocumentBasePath() & "Copy\" & Me.Document_GUID & "_" & AdditionalGuid & "_"
 		Dim fn As String = Me.DisplayFilename
@@ -1738,7 +1738,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Get
 	End Property
 
-	Public Overridable Sub PutFile(Optional release As Boolean = False) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.PutFile
+	Public Overridable Sub PutFile(Optional release As Boolean = False)
 		' Only the user holding the lock may upload. The machine is not checked here.
 		If (CLng(Properties("Document_Lock_User_ID").Value) <> Portal.User.ID) Then
 			Throw New BW2Exception("DocumentNotCheckedOut")
@@ -1747,7 +1747,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Dim nguidFilename As String
 		Dim filename As String
 
-		Dim nguid As String = Guid.NewGuid.ToString
+		Dim nguid As String = System.Guid.NewGuid.ToString
 		filename = Me.GetLocalCheckoutFileName()
 		nguidFilename = Me.GetLocalTempFileName(nguid)
 
@@ -1862,7 +1862,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	Public Overridable Sub GetFile(localpath As String) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetFile
+	Public Overridable Sub GetFile(localpath As String)
 		Dim guidfilename As String
 
 		Try
@@ -1912,7 +1912,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Dim nguidFilename As String
 		Dim sourceFilename As String
 
-		nguid = Guid.NewGuid.ToString
+		nguid = System.Guid.NewGuid.ToString
 		sourceFilename = filename
 		nguidFilename = Me.GetLocalTempFileName(nguid)
 
@@ -1996,8 +1996,8 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Sub
 #End Region
 
-	<CallableAction(CallableActionMode.m_readonly)>
-	Public Overridable Function GetDocumentVersionCopy(version As DocumentVersion) As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetDocumentVersionCopy
+	<CallableAction(CallableActionMode.OpenReadOnly)>
+	Public Overridable Function GetDocumentVersionCopy(version As DocumentVersion) As String
 		Dim path As String = version.Path
 
 		Dim copyFilename = Me.GetDocumentBasePath() & "Copy\" & Me.Document_GUID & "_" & version.GUID & "\" & version.DisplayFilename
@@ -2026,11 +2026,11 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Return copyFilename
 	End Function
 
-	<CallableAction(CallableActionMode.m_readonly)>
+	<CallableAction(CallableActionMode.OpenReadOnly)>
 	Public Overridable Sub OpenDocumentVersionCopy(version As DocumentVersion)
 		OpenDocument(GetDocumentVersionCopy(version), "open")
 	End Sub
-	<CallableAction(CallableActionMode.m_readonly)>
+	<CallableAction(CallableActionMode.OpenReadOnly)>
 	Public Overridable Sub PrintDocumentVersion(version As DocumentVersion)
 		OpenDocument(GetDocumentVersionCopy(version), "print")
 
@@ -2580,7 +2580,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			counterTable = New Hashtable
 			For loopCount = 0 To boi.PropertyInfos.Count - 1
 				pi = boi.PropertyInfos.Item(loopCount)
-				If (pi.PropertyType = OblaTec.BW2Browser.Infos.PropertyInfo.PropertyTypeEnum.ptMaster) Then
+				If (pi.PropertyType = OblaTec.BW2Browser.Infos.PropertyInfo.PropertyTypeEnum.ID) Then
 					counterTable.Item(pi.Table.ToLower(System.Globalization.CultureInfo.InvariantCulture)) = pi.Name
 				End If
 			Next
@@ -2595,9 +2595,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Next
 			If updateSQLneeded Then
 				If boi.AllowServerEventsCreateUpdateDelete Then
-					Portal.PostServerEvent(dbs, ServerEventEnum.evsClientMutation, ParentID, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
+					Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, ParentID, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
 				Else
-					Portal.PostLocalServerEvent(dbs, ServerEventEnum.evsClientMutation, ParentID, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
+					Portal.PostLocalServerEvent(dbs, ServerEventEnum.UpdateEvent, ParentID, boi.ID, Portal.User.ID, Long.MaxValue, "", "")
 				End If
 			End If
 		End If
@@ -2634,14 +2634,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 					If String.Compare(fi.Extension, ".dot", True) <> 0 Then
 						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(BItem.Portal, FileCopyPath)
 					Else
-						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 
 				Else
 					If String.Compare(fi.Extension, ".dot", True) <> 0 Then
 						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FileCopyPath)
 					Else
-						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 				End If
 				If (ProgressBItem IsNot Nothing AndAlso ProgressBItem.ProgressBarVisible) Then
@@ -2694,14 +2694,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 					If String.Compare(fi.Extension, ".xlt", True) <> 0 Then
 						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Workbook(BItem.Portal, FileCopyPath)
 					Else
-						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Workbook(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Workbook(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 
 				Else
 					If String.Compare(fi.Extension, ".xlt", True) <> 0 Then
 						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Application).AddBook(FileCopyPath)
 					Else
-						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Application).AddBook(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Application).AddBook(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 				End If
 				If (ProgressBItem IsNot Nothing AndAlso ProgressBItem.ProgressBarVisible) Then
@@ -2740,7 +2740,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 		End If
 		If (ErrorText <> "") Then
-			BItem.MsgBox(ErrorText, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			BItem.MsgBox(ErrorText, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			' On any error the original path is returned with its read-only flag cleared, so the
 			' caller still gets a usable file.
 			filename = FileCopyPath
@@ -2798,9 +2798,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				ProgressBItem.ProgressBarPercent = 30
 			End If
 			If (Application Is Nothing) Then
-				wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(Me.Portal, FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+				wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(Me.Portal, FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 			Else
-				wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+				wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 			End If
 
 			If (ProgressBItem IsNot Nothing AndAlso ProgressBItem.ProgressBarVisible) Then
@@ -2816,7 +2816,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				wd.Close(True)
 				wd = Nothing
 			ElseIf String.Equals(Verb, "print", StringComparison.InvariantCultureIgnoreCase) Then
-				wd.Print(OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document.PrintRange.AllDocument, "", "", "")
+				wd.Print(OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document.PrintRange.Document, "", "", "")
 				wd.Close(False)
 				wd = Nothing
 			Else
@@ -2848,7 +2848,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Portal.Trace.LogTiming(Format(t2, "HH:mm:ss.ffff") & " ...... word document created", CInt(t2.Subtract(t1).TotalMilliseconds))
 		End If
 		If (ErrorText <> "") Then
-			Me.MsgBox(ErrorText, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+			Me.MsgBox(ErrorText, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 		End If
 
 	End Sub
@@ -2879,7 +2879,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Properties("Document_SerialLetter_Data").ManagedValue = serialLetterDocumentService.Value.GetCreatedDocumentInfosAsync(Me.ID, GetLocalCheckoutFileName()).GetAwaiter().GetResult()
 	End Sub
 
-	<CallableAction(CallableActionMode.m_asynchronous)>
+	<CallableAction(CallableActionMode.None)>
 	Public Async Function RefreshSerialLetterData() As System.Threading.Tasks.Task
 		Properties("Document_SerialLetter_Data").ManagedValue = Nothing
 		Properties("Document_SerialLetter_Data").ManagedValue = Await serialLetterDocumentService.Value.RefreshSerialLetterDataAsync(Me.ID, GetLocalCheckoutFileName())
@@ -3036,7 +3036,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				' Items in the recycle bin offer only the restore action.
 				If (CBool(sharedactions.GetValueFromSource(ItemID, "Document_RecycleBin"))) Then
 					sharedactions.MenuItem.Clear()
-					sharedactions.AddActionToMenu(sharedactions.MenuItem, "RestoreFromRecycleBin", "RestoreFromRecycleBin", "RestoreFromRecycleBin", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.None, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.Always)
+					sharedactions.AddActionToMenu(sharedactions.MenuItem, "RestoreFromRecycleBin", "RestoreFromRecycleBin", "RestoreFromRecycleBin", "", Nothing, OblaTec.BW2Browser.Infos.ActionInfo.ActionShowInToolbar.No, OblaTec.BW2Browser.Infos.ActionInfo.ControlActionAvailability.All)
 					Exit Sub
 				End If
 

@@ -44,7 +44,7 @@ Namespace Documents
 			Constants.DocumentManagement.Objects.Document.Guid
 		}
 
-		<CallableAction(CallableActionMode.Internal)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub MarkAsWebActive()
 			' Returning early avoids a second protocol entry. The checks below throw
 			' BW2CancelledException instead of failing silently.
@@ -60,15 +60,15 @@ Namespace Documents
 			End If
 			' A declined confirmation leaves no protocol entry and no change.
 			If Not DocumentWebActiveConfirmation.GetDocumentConfirmation(ID, Me) Then Return
-			WriteDocumentProtocol(DocumentActionType.MarkAsWebActive)
+			WriteDocumentProtocol(DocumentActionType.ReleaseForWebUser)
 			Properties("Document_Web_Active").Value = True
 		End Sub
 
-		<CallableAction(CallableActionMode.Internal)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub MarkAsWebInactive()
 			' Unlike MarkAsWebActive there are no checks, so a protocol entry is written even when
 			' the document is already inactive.
-			WriteDocumentProtocol(DocumentActionType.MarkAsWebInActive)
+			WriteDocumentProtocol(DocumentActionType.RevokeForWebUser)
 			Properties("Document_Web_Active").Value = False
 		End Sub
 
@@ -80,7 +80,7 @@ Namespace Documents
 					For Each selectedId As Long In treeGrid.GetSelectedIDs()
 						' The selected ID belongs to the link row. The item opened is that row's
 						' DocumentLink_Item_ID.
-						Dim item As BusinessItem = treeGrid.OpenItem(CType(treeGrid.InnerTable.GetValue(treeGrid.InnerTable.GetRowIndex(selectedId, treeGrid.IDColumn), "DocumentLink_Item_ID"), Long), 0, BusinessItem.OpenStyle.Open)
+						Dim item As BusinessItem = treeGrid.OpenItem(CType(treeGrid.InnerTable.GetValue(treeGrid.InnerTable.GetRowIndex(selectedId, treeGrid.IDColumn), "DocumentLink_Item_ID"), Long), 0, BusinessItem.OpenStyle.Normal)
 						item.Show()
 					Next
 					e.Handled = True
@@ -143,7 +143,7 @@ Namespace Documents
 			Portal.FileServer.CreateDBFileVersion(Me.GUID, newVersion.GUID, dbs)
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Overridable Sub ReplaceDocumentFromFileSystem()
 			Try
 				CheckWriteAccess()
@@ -153,7 +153,7 @@ Namespace Documents
 			End Try
 			' The protocol entry is written before the dialog, so it is recorded even when the
 			' user cancels.
-			WriteDocumentProtocol(DocumentActionType.ReplaceDocumentFromFileSystem)
+			WriteDocumentProtocol(DocumentActionType.Replace)
 			Dim openFileDialog As New OpenFileDialog()
 			openFileDialog.Title = GetCaptionByKey("BrowseFor") & " " & Portal.ConfigurationInfo.BusinessObjectInfos("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8").CurrentCaption
 			openFileDialog.DereferenceLinks = True
@@ -165,7 +165,7 @@ Namespace Documents
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Overridable Sub ReplaceDocumentFromDocumentManagement()
 			Try
 				CheckWriteAccess()
@@ -188,7 +188,7 @@ Namespace Documents
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Overridable Sub ReplaceDocumentInDocumentManagement()
 			Try
 				CheckWriteAccess()
@@ -251,7 +251,7 @@ Namespace Documents
 			End Try
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Overridable Sub SaveToArchive()
 			Dim fi As New FileInfo(GetDocumentCopy())
 			' Document_Archive is passed as IsInvalid, so an archived attachment becomes an
@@ -276,7 +276,7 @@ Namespace Documents
 			' The async service call is blocked on synchronously. GetAwaiter().GetResult()
 			' rethrows the original exception rather than an AggregateException.
 			Dim documentId As ItemUniqueId = ContainerFactory.GetItem(Of IDocumentService)(Nothing).SaveAttachmentAsDocumentAsync(doc, UniqueId).GetAwaiter().GetResult()
-			Dim item = OpenItem(documentId.Id, documentId.Boid, BusinessItem.OpenStyle.Edit)
+			Dim item = OpenItem(documentId.Id, documentId.Boid, BusinessItem.OpenStyle.OpenForWrite)
 			item.Show()
 		End Sub
 
@@ -316,14 +316,14 @@ Namespace Documents
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SendAsPdf()
 			' Conversion drives the installed Office applications, so it runs on the client only.
 			If Not Application.Interactive Then
 
 				Throw New InvalidOperationException("Export of MS Office documents in pdf format is supported on the client only")
 			End If
-			WriteDocumentProtocol(DocumentActionType.SendAsFlattenedPdf)
+			WriteDocumentProtocol(DocumentActionType.SendAsPDF)
 			Dim Email As BusinessItem = Nothing
 			Dim tmpPdfFileFullName As String = Nothing
 			Dim docFileFullName As String = Nothing
@@ -346,7 +346,7 @@ Namespace Documents
 						If Excel.Application.ExcelInstalled Then
 							Dim workbook As Excel.Workbook = Nothing
 							Try
-								workbook = New Excel.Workbook(Portal, docFileFullName, AccessMethod.SharedRead)
+								workbook = New Excel.Workbook(Portal, docFileFullName, AccessMethod.Open)
 								Application.StatusProgressPercent = 50
 								workbook.InnerWorkbook.ExportAsFixedFormat(Type:=0, FileName:=tmpPdfFileFullName, OpenAfterPublish:=False)
 								Application.StatusProgressPercent = 80
@@ -366,7 +366,7 @@ Namespace Documents
 						If Word.Application.WordInstalled Then
 							Dim document As Tools.OfficeIntegration.Word.Document = Nothing
 							Try
-								document = New Tools.OfficeIntegration.Word.Document(Portal, docFileFullName, AccessMethod.SharedRead)
+								document = New Tools.OfficeIntegration.Word.Document(Portal, docFileFullName, AccessMethod.Open)
 								Application.StatusProgressPercent = 50
 								If IsSerialLetter() Then serialLetterDocumentService.Value.LinkDocumentInfos(document, docFileFullName)
 								document.InnerDocument.ExportAsFixedFormat(ExportFormat:=17, OutputFileName:=tmpPdfFileFullName, OpenAfterExport:=False)
@@ -457,12 +457,12 @@ Namespace Documents
 				Try
 					Application.Hourglass()
 					Application.StatusProgressVisible = True
-					document = New Tools.OfficeIntegration.Word.Document(Portal, documentPath, AccessMethod.SharedRead)
+					document = New Tools.OfficeIntegration.Word.Document(Portal, documentPath, AccessMethod.Open)
 					Application.StatusProgressPercent = 50
 					serialLetterDocumentService.Value.LinkDocumentInfos(document, documentPath)
 					Application.StatusProgressPercent = 80
 					serialLetterDocumentService.Value.UnlinkDocumentInfos(document)
-					document.SaveAs(fileName, Tools.OfficeIntegration.Word.Document.SaveFormat.Docx)
+					document.SaveAs(fileName, Tools.OfficeIntegration.Word.Document.SaveFormat.Document)
 					Application.StatusProgressPercent = 100
 					Return fileName
 				Finally
@@ -476,7 +476,7 @@ Namespace Documents
 			End If
 		End Function
 
-		<CallableAction(CallableActionMode.Public)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SignPdf()
 			Dim docType As String = CStr(Properties("Document_Type").Value)
 			' The check ignores case. A missing type fails it and throws.

@@ -58,7 +58,7 @@ Namespace Financials
             If Not OblaTec.BusinessSuite.Financials.Documents.OpeningDocument.IsBookingPeriodOpen(clearingDate, companyId, companySiteId) Then
                 Throw New BW2CancelledException("OutOfBookingPeriod", Nothing)
             End If
-            If Not ContainerFactory.GetItem(Of IPostingPeriodPermissionService)(Nothing).HasPermission(PostingPeriodPermissions.Clearing, clearingDate, companyId, companySiteId) Then
+            If Not ContainerFactory.GetItem(Of IPostingPeriodPermissionService)(Nothing).HasPermission(PostingPeriodPermissions.GeneralLedger, clearingDate, companyId, companySiteId) Then
                 Throw New BW2CancelledException("NoBookingCauseOfLimitation", Nothing)
             End If
             ' A lock from any session counts, including the current user's. Only the user holding
@@ -146,7 +146,7 @@ Namespace Financials
                     Dim documentBoID = CLng(documentsToUndo.GetValue(idx, prefix & "Document_BOID"))
                     Dim bi As BusinessItem = Nothing
                     Try
-                        bi = Portal.OpenItem(documentId, documentBoID, BusinessItem.OpenStyle.BypassLocks Or BusinessItem.OpenStyle.NoResolveInSecondPlace)
+                        bi = Portal.OpenItem(documentId, documentBoID, BusinessItem.OpenStyle.OpenForWrite Or BusinessItem.OpenStyle.Normal)
                         ' Every document in the chain must be in the clearing group and be Closed,
                         ' otherwise the whole undo is cancelled.
                         If Not bi.BusinessObject.IsInGroup(clearingGroupGuid) Then

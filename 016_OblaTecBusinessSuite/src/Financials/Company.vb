@@ -17,8 +17,8 @@ Namespace Financials
             MyBase.OnCreate()
 			Properties("BankAccount_ChargeProcessingMode").SetListItemsFromEnum(GetType(ChargeProcessingMode), "ChargeProcessingMode_")
 			Properties("BankAccount_BookingDateProcessingMode").SetListItemsFromEnum(GetType(BookingDateProcessingMode), "BookingDateProcessingMode_")
-			Properties.Add("Runtime_BankAccount_IBAN", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.DefaultWithSelect)
-			Properties.Add("Runtime_BankAccount_QRIBAN", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, True, PropertyInfo.ContentType.DefaultWithSelect)
+			Properties.Add("Runtime_BankAccount_IBAN", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
+			Properties.Add("Runtime_BankAccount_QRIBAN", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal)
 
 			' Must run after the Runtime_ properties are added above, or SetFormattedIbans throws.
 			SetFormattedIbans(New String() {"BankAccount_IBAN", "BankAccount_QRIBAN"})
@@ -195,7 +195,7 @@ Namespace Financials
                     strBBNumbers(0) = Format(CInt(strBBNumbers(0)), "00")
                     strBBNumbers(1) = Format(CInt(strBBNumbers(1)), "000000")
                     strAccountno = strBBNumbers(0) & strBBNumbers(1) & strBBNumbers(2)
-                    retVal = Common.Payments.CustomerCreditTransferInitiation.Helpers.CheckDigitHelper.GetModulo10(strAccountno.Substring(0, strAccountno.Length - 1)) = strAccountno.Substring(strAccountno.Length - 1, 1) 'Modulo 10 Prüfung
+                    retVal = Nortavex.Common.Payments.CustomerCreditTransferInitiation.Helpers.CheckDigitHelper.GetModulo10(strAccountno.Substring(0, strAccountno.Length - 1)) = strAccountno.Substring(strAccountno.Length - 1, 1) 'Modulo 10 Prüfung
                 End If
             End If
 
@@ -209,7 +209,7 @@ Namespace Financials
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 			' The base currency is read once, when the record is created.
-			Properties.Add("Runtime_Base_Currency_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.GetDefault, True, PropertyInfo.ContentType.DefaultWithSelect).ManagedValue = Business.CurrencyCalculatorFactory.Instance.BaseCurrency.ID
+			Properties.Add("Runtime_Base_Currency_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, PropertyInfo.ContentType.ctNormal).ManagedValue = Business.CurrencyCalculatorFactory.Instance.BaseCurrency.ID
 		End Sub
 
 	End Class

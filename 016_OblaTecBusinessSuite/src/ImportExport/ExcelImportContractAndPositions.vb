@@ -92,13 +92,13 @@ Namespace ImportExport
                         itemID = CLng(Me.FindExistingItemID())
                         ' With ImportOption Add, a new contract is created even when a matching
                         ' one already exists.
-                        If itemID = 0 OrElse Me.ImportOption = ImportOptionEnum.Add Then
+                        If itemID = 0 OrElse Me.ImportOption = ImportOptionEnum.CreateAlways Then
                             If Me.ImportOption <> ImportOptionEnum.OverrideOnlyExistingData Then
                                 m_Contract = m_BItem.CreateItem(m_BOGUID, True)
                             End If
                             m_CreatedItems += 1
                         ElseIf Me.ImportOption = ImportOptionEnum.OverrideExistingData OrElse Me.ImportOption = ImportOptionEnum.OverrideOnlyExistingData Then
-                            m_Contract = m_BItem.OpenItem(itemID, BusinessItem.OpenStyle.Edit, Nothing)
+                            m_Contract = m_BItem.OpenItem(itemID, BusinessItem.OpenStyle.OpenForWrite, Nothing)
                             m_UpdatedItems += 1
                         Else
                             m_IgnoredItems += 1

@@ -42,24 +42,24 @@ Namespace KnowledgeDesktop
             ' Later steps read and write these runtime columns, so they are added when the loaded
             ' table lacks them.
             If Not t.Columns.Exists("RunTimeHide") Then
-                t.Columns.Add("RunTimeHide", Global.OblaTec.BW2Global.DataTypeEnum.Integer)
+                t.Columns.Add("RunTimeHide", Global.OblaTec.BW2Global.DataTypeEnum.tInteger)
             End If
 
             If Not t.Columns.Exists("RunTimeCreateSubStructure") Then
-                t.Columns.Add("RunTimeCreateSubStructure", Global.OblaTec.BW2Global.DataTypeEnum.Long)
+                t.Columns.Add("RunTimeCreateSubStructure", Global.OblaTec.BW2Global.DataTypeEnum.tLong)
             End If
 
             If Not t.Columns.Exists("View_Caption") Then
-                t.Columns.Add("View_Caption", Global.OblaTec.BW2Global.DataTypeEnum.String)
+                t.Columns.Add("View_Caption", Global.OblaTec.BW2Global.DataTypeEnum.tString)
             End If
 
 
             If Not t.Columns.Exists("View_Count") Then
-                t.Columns.Add("View_Count", Global.OblaTec.BW2Global.DataTypeEnum.String)
+                t.Columns.Add("View_Count", Global.OblaTec.BW2Global.DataTypeEnum.tString)
             End If
 
             If Not t.Columns.Exists("RunTimeRestrictUpdateTranslation") Then
-                t.Columns.Add("RunTimeRestrictUpdateTranslation", Global.OblaTec.BW2Global.DataTypeEnum.Boolean)
+                t.Columns.Add("RunTimeRestrictUpdateTranslation", Global.OblaTec.BW2Global.DataTypeEnum.tBoolean)
             End If
 
             ' A failure while adding identifier nodes is logged, and the explorer still loads
@@ -148,9 +148,9 @@ Namespace KnowledgeDesktop
 
             For Each identifierGuid In identifierObjectGuids
 
-                Dim identifierInfo As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(identifierGuid)
+                Dim identifierInfo As OblaTec.BW2Browser.Infos.BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(identifierGuid)
 
-                If Portal.User.HasPermission(identifierInfo.SecurityGroupGUID, ItemPermission.Read, identifierInfo, Nothing, Me) Then
+                If Portal.User.HasPermission(identifierInfo.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Read, identifierInfo, Nothing, Me) Then
                     resultGuids.Add(identifierGuid)
                 End If
 
@@ -404,7 +404,7 @@ Namespace KnowledgeDesktop
             Try
                 SyncLock Me
                     If Not tagFolderIds.IsEmpty() Then
-                        For Each id In tagFolderIds.Keys
+                        For Each id As Long In tagFolderIds.Keys
                             ' A missing entry in m_htCurrCounts reads as 0, so a first count of 0
                             ' causes no redraw. Only values of zero or more are stored, so a -1
                             ' never overwrites the last count shown.
@@ -416,7 +416,7 @@ Namespace KnowledgeDesktop
                     End If
 
                     If Not matrixRow.IsEmpty() Then
-                        For Each id In matrixRow.Keys
+                        For Each id As Long In matrixRow.Keys
                             If matrixRow(id) >= 0 AndAlso CInt(m_htCurrCounts(id)) <> matrixRow(id) Then
                                 m_htCurrCounts(id) = matrixRow(id)
                                 updateNeeded = True
@@ -613,7 +613,7 @@ Namespace KnowledgeDesktop
                                 If idMap.ContainsKey(orig_id) Then
                                     'repeated style
                                     Dim seed As Long = Long.MaxValue
-                                    If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.Long Then
+                                    If t.Columns.Column("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
                                         seed = Integer.MaxValue
                                     End If
                                     seed += idMapCounter 'to minimize danger of conflict with other views
@@ -738,7 +738,7 @@ Namespace KnowledgeDesktop
                                 Next
 
                                 Dim new_id = Long.MaxValue
-                                If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.Long Then
+                                If t.Columns.Column("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
                                     new_id = Integer.MaxValue
                                 End If
 
@@ -1063,11 +1063,11 @@ Namespace KnowledgeDesktop
                     ' "WarningCheckedOutDocuments".
                     If docCheckCount > 1 Then docCheckMsg = docCheckMsg & "s"
                     If Portal.RegistryEntryBoolean("575a42b0-0eff-458b-b566-4dec904ca924") Then
-                        MsgBox("Error" & docCheckMsg, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, dictParam)
+                        MsgBox("Error" & docCheckMsg, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Exclamation, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, dictParam)
                         cancel = True
                     Else
                         ' Answering Yes keeps the application open.
-                        If MsgBox("Warning" & docCheckMsg, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.YesNo, dictParam) = MessageBoxButton.Yes Then
+                        If MsgBox("Warning" & docCheckMsg, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Exclamation, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.YesNo, dictParam) = OblaTec.BW2Browser.Forms.MessageBoxButton.Yes Then
                             cancel = True
                         End If
                     End If
@@ -1392,7 +1392,7 @@ Namespace KnowledgeDesktop
 
                                 If Not t Is Nothing Then
                                     t.Filters.Clear()
-                                    t.Filters.Add(t.Columns("View_Parent_View_ID").Index, FilterOperator.Equal, ev.ID)
+                                    t.Filters.Add(t.Columns.Column("View_Parent_View_ID").Index, FilterOperator.Equal, ev.ID)
                                     t.Filters.Filter()
 
                                     t.SortIndexes.Add("View_Order")
@@ -1533,7 +1533,7 @@ Namespace KnowledgeDesktop
                                 End Try
 
 
-                                Dim mh As FormHost = ContentHost()
+                                Dim mh As OblaTec.BW2Browser.Forms.FormHost = ContentHost()
                                 If Not mh Is Nothing Then
                                     Dim open_boid As Long = 0
                                     If tg.InnerTable.Columns.Exists("View_Overview_BusinessObject_ID") Then open_boid = CLng(tg.InnerTable.GetValue("View_Overview_BusinessObject_ID"))
@@ -1569,7 +1569,7 @@ Namespace KnowledgeDesktop
             If IsMainExplorer() AndAlso e.Name = "ActionRestrictionQuery" AndAlso e.StringArgument("ActionKey") = "CopyItem" Then
                 'view is no longer "draggable" but we still want to copy views
                 Try
-                    e.Argument("Restriction") = OblaTec.BW2Browser.Infos.ActionInfo.ActionRestrictionStyle.Normal
+                    e.Argument("Restriction") = OblaTec.BW2Browser.Infos.ActionInfo.ActionRestrictionStyle.None
                     e.Handled = True
                 Catch
                 End Try
@@ -1652,7 +1652,7 @@ Namespace KnowledgeDesktop
 
             Dim boi = Portal.ConfigurationInfo.BusinessObjectInfos.Item(Portal.GetItemBOID(itemId))
 
-            If Not Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.Edit, boi, itemId, Me) Then
+            If Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Edit, boi, itemId, Me) Then
                 MsgBox(GetCaptionByKey("NoEditPermissionToAddTag"), "Prime")
                 Return
             End If
@@ -1699,7 +1699,7 @@ Namespace KnowledgeDesktop
 
                 'check if a treegrid has a ribbonmenukey assigned
                 If xbmp Is Nothing Then
-                    For Each c As Control In host.GetControls
+                    For Each c As OblaTec.BW2Browser.Forms.Control In host.GetControls
                         If TypeOf c Is OblaTec.BW2Browser.Controls.TreeGrid Then
                             Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(c, OblaTec.BW2Browser.Controls.TreeGrid)
                             If Not String.IsNullOrEmpty(tg.RibbonMenuKeys) Then
@@ -2014,7 +2014,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                         If sgg <> "" Then
                             ' The security group hides the view only when the user has neither
                             ' Read nor System permission on it.
-                            If Not Portal.User.HasPermission(sgg, ItemPermission.Read) AndAlso Not Portal.User.HasPermission(sgg, ItemPermission.System) Then
+                            If Not Portal.User.HasPermission(sgg, Nortavex.ObjectModel.ItemPermission.Read) AndAlso Not Portal.User.HasPermission(sgg, Nortavex.ObjectModel.ItemPermission.System) Then
                                 SetHidden(innertable, i)
                                 hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
                                 IsHide = True
@@ -2062,12 +2062,12 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
 
                                     ' Objects that are not items need System permission. Item
                                     ' objects need Read permission on the open item.
-                                    If boi.Type = Infos.BusinessObjectInfo.ObjectType.NotItem Then
-                                        If Not Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.System, boi, 0, Nothing) Then
+                                    If boi.Type = Infos.BusinessObjectInfo.ObjectType.Overview Then
+                                        If Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.System, boi, 0, Nothing) Then
                                             SetHidden(innertable, i)
                                             hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
                                         End If
-                                    ElseIf Not Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.Read, boi, open_item_id) Then
+                                    ElseIf Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Read, boi, open_item_id) Then
                                         SetHidden(innertable, i)
                                         hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
                                     End If
@@ -2188,11 +2188,11 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         Friend Sub CheckIntegrity(innertable As Table)
 
             If Not innertable.Columns.Exists("RunTimeHide") Then
-                innertable.Columns.Add("RunTimeHide", Global.OblaTec.BW2Global.DataTypeEnum.Integer)
+                innertable.Columns.Add("RunTimeHide", Global.OblaTec.BW2Global.DataTypeEnum.tInteger)
             End If
 
             If Not innertable.Columns.Exists("RunTimeCreateSubStructure") Then
-                innertable.Columns.Add("RunTimeCreateSubStructure", Global.OblaTec.BW2Global.DataTypeEnum.Long)
+                innertable.Columns.Add("RunTimeCreateSubStructure", Global.OblaTec.BW2Global.DataTypeEnum.tLong)
             End If
 
             For i As Integer = 0 To innertable.RowCount - 1
@@ -2268,7 +2268,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                 DirectCast(EmailActivity, Activities.EmailBase).Recipients.ClearAll()
                 EmailActivity.Show()
 
-                Dim indx As Page
+                Dim indx As OblaTec.BW2Browser.Forms.Page
 
                 Using script = Me.Portal.CreateDBScript()
 
@@ -2622,7 +2622,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
             m_NotifyIcon.ContextMenu = Nothing
         End Sub
 
-        <BW2Browser.BusinessObjects.CallableAction(CallableActionMode.System)>
+        <BW2Browser.BusinessObjects.CallableAction(CallableActionMode.None)>
         Public Sub ShowInbox()
             Try
                 Dim tbd As OblaTec.BW2Browser.Controls.TreeGrid = CType(Me.Host.Control("TGViews"), OblaTec.BW2Browser.Controls.TreeGrid)
@@ -2662,10 +2662,10 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         Private Sub m_AsyncThumbnailLoader_AsyncDataAvailable(AsyncGetTableProvider As AsyncGetTableProvider, AsyncGetTableConsumer As AsyncGetTableConsumer, customObject As Object, table As Tools.Table) Handles m_AsyncReminderLoader.AsyncDataAvailable
             Dim Reminderdatatable As New Tools.Table
             Reminderdatatable.SetBytes(table.GetBytes)
-            Reminderdatatable.Columns.Add("Runtime_Overdue", OblaTec.BW2Global.DataTypeEnum.String)
-            Reminderdatatable.Columns.Add("Runtime_IsOverdue", OblaTec.BW2Global.DataTypeEnum.Boolean)
-            Reminderdatatable.Columns.Add("Runtime_IsReminderOverdue", OblaTec.BW2Global.DataTypeEnum.Boolean)
-            Reminderdatatable.Columns.Add("Runtime_HistoryBarTopic", OblaTec.BW2Global.DataTypeEnum.String)
+            Reminderdatatable.Columns.Add("Runtime_Overdue", OblaTec.BW2Global.DataTypeEnum.tString)
+            Reminderdatatable.Columns.Add("Runtime_IsOverdue", OblaTec.BW2Global.DataTypeEnum.tBoolean)
+            Reminderdatatable.Columns.Add("Runtime_IsReminderOverdue", OblaTec.BW2Global.DataTypeEnum.tBoolean)
+            Reminderdatatable.Columns.Add("Runtime_HistoryBarTopic", OblaTec.BW2Global.DataTypeEnum.tString)
 
             m_ReminderTable = Reminderdatatable
         End Sub
@@ -2846,7 +2846,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
             End If
         End Sub
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(CallableActionMode.System)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(CallableActionMode.None)>
         Public Sub ShowReminder()
             UpdateReminderDisplay(ShowReminderDialog.Always)
         End Sub
@@ -2936,7 +2936,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                 AddHandler m.OnClick, AddressOf ShowRecycleBinOnMenuItemClick
             End If
 
-            Me.Host.StatusBar.DrawCaptions = Controls.ToolBar.DrawCaptionStyle.Selected
+            Me.Host.StatusBar.DrawCaptions = Controls.ToolBar.DrawCaptionStyle.Particular
             Me.Host.StatusBar.Add(Me.Menus("ShowRecycleBin"))
             Me.Host.StatusBar.AddSeparator()
 
@@ -2945,7 +2945,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
 
 #Region "Maintain Actions"
 
-        <OblaTec.BW2Browser.BusinessObjects.CallableAction(CallableActionMode.System)>
+        <OblaTec.BW2Browser.BusinessObjects.CallableAction(CallableActionMode.None)>
         Public Sub CleanupCachedDocuments()
 
             MyBase.Application.FileManager.AttachmentManager.CleanupCachedDocuments(New OblaTec.BW2Browser.BusinessObjects.AttachmentManager.CleanupPolicy(False, TimeSpan.FromDays(0), True))
@@ -3014,7 +3014,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         Protected ReadOnly Property ContentHost() As Forms.FormHost
             Get
                 Try
-                    Return CType(Me.Host.Control("FormHostView"), FormHost)
+                    Return CType(Me.Host.Control("FormHostView"), OblaTec.BW2Browser.Forms.FormHost)
                 Catch
                 End Try
             End Get

@@ -344,7 +344,7 @@ Public Class ExplorerPlus
                 If vid <> 0 Then
                     ' Stored as "tab;view", e.g. tab 12 and view 345 give "12;345".
                     ' OnLayoutComplete reads part 0 as the tab and part 1 as the view.
-                    Dim settingValue = String.Join(";", {m_ExplorerViewFilterID, vid})
+                    Dim settingValue = String.Join(";", New Object() {m_ExplorerViewFilterID, vid})
                     Me.UserSettings.SetValue(UserSettingsForStartupViewItem, settingValue)
                 End If
             Catch
@@ -415,7 +415,7 @@ Public Class ExplorerPlus
         Dim newHeight As Integer = 25
         newHeight = Me.Host.Skin.ControlSkin.GetExplorerHeight
         Me.Host.SplitterPosVertical = newHeight
-        Me.Host.AllowedSplitterFeature(OblaTec.BW2Browser.Skin.SplitterDirection.Vertical) = OblaTec.BW2Browser.Skin.SplitterFeature.FixedAnchor
+        Me.Host.AllowedSplitterFeature(OblaTec.BW2Browser.Skin.SplitterDirection.Vertical) = OblaTec.BW2Browser.Skin.SplitterFeature.None
         UpdateExplorerViewFilter()
     End Sub
 
@@ -461,7 +461,7 @@ Public Class ExplorerPlus
                     Try
                         ' Each account is opened silently, switched off and saved. The Finally
                         ' block closes it even when Save throws.
-                        emailAccount = Portal.OpenItem(emailAccountId, BusinessItem.OpenStyle.Silent, Nothing)
+                        emailAccount = Portal.OpenItem(emailAccountId, BusinessItem.OpenStyle.Normal, Nothing)
                         If emailAccount IsNot Nothing Then
                             emailAccount.Properties("EmailAccount_AutoReply").Value = 0
                             emailAccount.Save()
@@ -545,10 +545,10 @@ Public Class ExplorerPlus
     Private Sub UpdateExplorerViewFilter()
         Dim view As Table = CloneExplorerData()
         If Not view.Columns.Exists("View_Caption") Then
-            view.Columns.Add("View_Caption", DataTypeEnum.String)
+            view.Columns.Add("View_Caption", DataTypeEnum.tString)
         End If
         If Not view.Columns.Exists("View_Picturename") Then
-            view.Columns.Add("View_Picturename", DataTypeEnum.String)
+            view.Columns.Add("View_Picturename", DataTypeEnum.tString)
         End If
 
         ' Only top-level rows flagged as main explorer pages become main tabs.
@@ -566,8 +566,8 @@ Public Class ExplorerPlus
         view.Filters.Filter()
 
         view.SortIndexes.Clear()
-        view.SortIndexes.Add("View_Order", False, SortAsDataTypes.General)
-        view.SortIndexes.Add("View_Caption", False, SortAsDataTypes.General)
+        view.SortIndexes.Add("View_Order", False, SortAsDataTypes.asNormal)
+        view.SortIndexes.Add("View_Caption", False, SortAsDataTypes.asNormal)
         view.SortIndexes.Sort()
 
         ' The tab menu is built only once. Later calls only update which tab item is enabled.
@@ -725,8 +725,8 @@ Public Class ExplorerPlus
                 End If
             Next
             t.SortIndexes.Clear()
-            t.SortIndexes.Add("View_Order", False, SortAsDataTypes.General)
-            t.SortIndexes.Add("View_Caption", False, SortAsDataTypes.General)
+            t.SortIndexes.Add("View_Order", False, SortAsDataTypes.asNormal)
+            t.SortIndexes.Add("View_Caption", False, SortAsDataTypes.asNormal)
             t.SortIndexes.Sort()
 
 
@@ -914,7 +914,7 @@ Public Class ExplorerPlus
 #End Region
 
 #Region "Plus only"
-    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Instant)>
+    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.None)>
     Public Sub OpenHelp()
         Dim helpUri As String = Portal.RegistryEntry("278aba95-32ac-4fda-ad1d-800f9491e63f")
         ' Only values that start with "http" are opened, which also covers "https". Any other
@@ -926,7 +926,7 @@ Public Class ExplorerPlus
         End If
     End Sub
 
-    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Instant)>
+    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.None)>
     Public Sub ReleaseLicenseModules()
         ' Lets try to free unused modules first
         TryReleaseUnusedLicenseModules()
@@ -937,11 +937,11 @@ Public Class ExplorerPlus
             Portal.Trace.Log(ex, "Failed to force releasing license modules", Me)
             ' Shown to the user as well as logged, because this action is started directly by the
             ' user.
-            MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OK, Nothing, "")
+            MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
         End Try
     End Sub
 
-    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.Instant)>
+    <BusinessObjects.CallableAction(BusinessObjects.CallableActionMode.None)>
     Public Sub NortavexImportBaublatt()
         ' Creates the item from its GUID without saving it and shows it as a dialog.
         Dim nortavexImportBaublattBinder As BusinessItem = Me.Portal.CreateItem("e6e6fc1f-e5ec-474d-a7ae-ffbf2eeb125e", False)

@@ -46,7 +46,7 @@ Namespace Personnels
             End If
         End Sub
 
-        <CallableAction(CallableActionMode.Write)>
+        <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub ArchiveEmails(ByVal aci As ActionCallerInfo)
             Dim days As String = Portal.CurrentInstance.Application.StartItem.InputBox("DaysCountNotEdited", "Prime")
             ' Non-numeric input stops here, before any job is queued.
@@ -64,7 +64,7 @@ Namespace Personnels
                     params("ItemID") = ItemID.ToString()
                     params("Days") = days
                     params("Action") = "archive"
-                    JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", Guid.NewGuid.ToString, params)
+                    OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveEmails", System.Guid.NewGuid.ToString, params)
                 Next
                 dbs.Execute()
             End Using

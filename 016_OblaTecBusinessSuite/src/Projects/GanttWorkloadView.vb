@@ -280,7 +280,7 @@ Namespace Projects
                                 endDate = New Date(CLng(dateFilters(1)))
                             End If
                         End If
-                    ElseIf selectedFilter.Datatype = FilterDatatype.ItemObject AndAlso selectedFilter.FilterType = FilterType.Browse AndAlso String.CompareOrdinal("bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", selectedFilter.BrowseGuid) = 0 Then
+                    ElseIf selectedFilter.Datatype = FilterDatatype.Number AndAlso selectedFilter.FilterType = FilterType.Browse AndAlso String.CompareOrdinal("bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", selectedFilter.BrowseGuid) = 0 Then
                         ' A semicolon-separated list of employee IDs. Each part is converted to
                         ' Long, so a non-numeric part throws.
                         Dim employeeFilters = If(selectedFilter.ExtKey IsNot Nothing, Split(selectedFilter.ExtKey, ";"), Nothing)
@@ -382,15 +382,15 @@ Namespace Projects
 
             Dim table = New OblaTec.BW2Browser.Tools.Table
 
-            table.Columns.Add("StartDate", OblaTec.BW2Global.DataTypeEnum.Date)
-            table.Columns.Add("EndDate", OblaTec.BW2Global.DataTypeEnum.Date)
-            table.Columns.Add("WorkTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("WorkCalanderTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("PlannedTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("AvailableWorkTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("AppointmentsTime", OblaTec.BW2Global.DataTypeEnum.Currency)
-            table.Columns.Add("MaxLoadFactor", OblaTec.BW2Global.DataTypeEnum.Double)
-            table.Columns.Add("InfiniteLoadFactor", OblaTec.BW2Global.DataTypeEnum.Double)
+            table.Columns.Add("StartDate", OblaTec.BW2Global.DataTypeEnum.tDate)
+            table.Columns.Add("EndDate", OblaTec.BW2Global.DataTypeEnum.tDate)
+            table.Columns.Add("WorkTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("WorkCalanderTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("PlannedTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("AvailableWorkTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("AppointmentsTime", OblaTec.BW2Global.DataTypeEnum.tDecimal)
+            table.Columns.Add("MaxLoadFactor", OblaTec.BW2Global.DataTypeEnum.tDouble)
+            table.Columns.Add("InfiniteLoadFactor", OblaTec.BW2Global.DataTypeEnum.tDouble)
 
             table.Rows.Add(workTimes.Length)
 

@@ -54,7 +54,7 @@ Namespace Projects
         End Sub
 
         <CallableAction>
-        Public Sub ConvertToOpportunity()
+        Public Overloads Sub ConvertToOpportunity()
 
             ' Nothing is converted unless the user confirms the question.
             If Me.ActionCallerInfo.IsToInvokeMsgBox("ConvertToOpportunityQuestion", Me.BusinessObject.CurrentCaption & ": " & Me.Properties("Project_Name").Value) Then
@@ -217,7 +217,7 @@ Namespace Projects
                     ' Inside the "NoProjectManagerRights" mark, this check fails the whole save
                     ' unless the query returns the project ID, so only the project's managers can
                     ' link a partner.
-                    dbs.AddCheck(CheckType.EqualOrFail, sqlOriginal)
+                    dbs.AddCheck(CheckType.NonEmpty, sqlOriginal)
 
                     ' Clearing the mark keeps later commands in the script from being reported
                     ' under the rights failure.

@@ -82,8 +82,8 @@ Public Class Bauproject
 		End If
 	End Sub
 
-	<CallableAction(CallableActionMode.Synchronous)>
-	Public Sub ConvertToOpportunity()
+	<CallableAction(CallableActionMode.None)>
+	Public Overloads Sub ConvertToOpportunity()
 		' Nothing changes unless the user confirms.
 		If ActionCallerInfo.IsToInvokeMsgBox("ConvertToOpportunityQuestion", BusinessObject.CurrentCaption & ": " & CStr(Properties("Project_Name").Value)) Then
 			Using dbs As DBScript = Portal.CreateDBScript

@@ -95,14 +95,14 @@ Public Class CalendarView
 
             oFilter.BrowseGuid = "bf18e7d7-ffc0-4899-bb91-76b7411fdb6e"
             oFilter.CaptionKey = "personnels"
-            oFilter.Datatype = BW2Browser.BusinessObjects.FilterDatatype.IntegerList
+            oFilter.Datatype = BW2Browser.BusinessObjects.FilterDatatype.Number
             ' ExtKey carries the participant ID; the restriction refers to it only through
             ' placeholders.
             oFilter.ExtKey = lngParticipatingUserID.ToString()
             oFilter.FilterBOID = Portal.GetItemIDbyGUID("e8402f4b-5e39-41cc-b8a0-2884ba79238e")
             oFilter.ORKey = "CalendarAssignemnts"
 
-            oFilter.FilterType = BW2Browser.BusinessObjects.FilterType.AdditionalSql
+            oFilter.FilterType = BW2Browser.BusinessObjects.FilterType.Custom
             oFilter.VisibleInToolbar = True
             oFilter.SQLRestriction = "([{IDColumnPrefix}]_AssignedTo_Personnel_ID IN ([{Item_ID}]))"
             oFilter.TemporaryFilterWithoutHistory = True
@@ -114,7 +114,7 @@ Public Class CalendarView
             Dim oFilter As New BW2Browser.BusinessObjects.SimpleSQLFilter()
 
             oFilter.CaptionKey = "hideinvitations"
-            oFilter.FilterType = BW2Browser.BusinessObjects.FilterType.Hidden
+            oFilter.FilterType = BW2Browser.BusinessObjects.FilterType.System
             oFilter.VisibleInToolbar = False
             oFilter.WithSeperator = False
             ' The first ID is written without a comma and the rest with a leading one. Example:
@@ -475,7 +475,7 @@ Public Class CalendarView
                     ' Only the target's columns are copied, by name, so sourceTable must contain
                     ' each of them. Extra source columns are dropped.
                     For iCol As Integer = 0 To targetTable.Columns.Count - 1
-                        Dim sColumnName As String = targetTable.Columns(iCol).Name
+                        Dim sColumnName As String = targetTable.Columns.Column(iCol).Name
                         targetTable.SetValue(targetTable.RowCount - 1, sColumnName, sourceTable.GetValue(iRow, sColumnName))
                     Next
                 Next
@@ -874,7 +874,7 @@ Public Class CalendarView
                                         ex.Message),
                           "Prime",
                           BW2Browser.Forms.MessageBoxStyle.Critical,
-                          BW2Browser.Forms.MessageBoxButtonStyle.OK,
+                          BW2Browser.Forms.MessageBoxButtonStyle.OKOnly,
                           Nothing,
                           "")
                 Throw
@@ -1189,10 +1189,10 @@ Public Class CalendarView
         Private Sub InitColumnNames(tAppointments As Table, tRecurrences As Table)
             Me.ColumnNames = New HashSet(Of String)()
             For i As Integer = 0 To tAppointments.Columns.Count - 1
-                Me.ColumnNames.Add(tAppointments.Columns(i).Name.ToLower(CultureInfo.InvariantCulture))
+                Me.ColumnNames.Add(tAppointments.Columns.Column(i).Name.ToLower(CultureInfo.InvariantCulture))
             Next
             For i As Integer = 0 To tRecurrences.Columns.Count - 1
-                Me.ColumnNames.Add(tRecurrences.Columns(i).Name.ToLower(CultureInfo.InvariantCulture))
+                Me.ColumnNames.Add(tRecurrences.Columns.Column(i).Name.ToLower(CultureInfo.InvariantCulture))
             Next
         End Sub
 

@@ -212,7 +212,7 @@ Namespace Reports
             SetLanguage()
             m_InDesignMode = InDesignMode
 
-            If (OblaTec.BW2Browser.Portal.LogGetTables()) Then
+            If (OblaTec.BW2Browser.Portal.LogGetTables) Then
                 m_StartDate = Date.Now
                 m_Portal.Trace.Log(".... Start ReportEngine", Me)
             End If
@@ -337,7 +337,7 @@ Namespace Reports
             If (Not m_Disposing) Then Exit Sub
             ' m_StartDate is only set when this logging is on. The timing here checks the same
             ' flag.
-            If (OblaTec.BW2Browser.Portal.LogGetTables()) Then
+            If (OblaTec.BW2Browser.Portal.LogGetTables) Then
                 Dim endTime As DateTime = DateTime.Now
                 m_Portal.Trace.LogTiming(".... End ReportEngine: " & Format(endTime, "HH:mm:ss.ffff"), CInt(endTime.Subtract(m_StartDate).TotalMilliseconds))
             End If
@@ -1142,7 +1142,7 @@ Namespace Reports
             Dim startTime As DateTime
             Try
                 If Cancelled Then Exit Sub
-                If (OblaTec.BW2Browser.Portal.LogGetTables()) Then
+                If (OblaTec.BW2Browser.Portal.LogGetTables) Then
                     startTime = DateTime.Now
                     m_Portal.Trace.Log("START ShowReport", Me)
                 End If
@@ -1184,7 +1184,7 @@ Namespace Reports
                         ARReportBinder.Show()
                 End Select
                 RaiseEvent OnAfterShow(m_Document)
-                If (OblaTec.BW2Browser.Portal.LogGetTables()) Then
+                If (OblaTec.BW2Browser.Portal.LogGetTables) Then
                     Dim endTime As DateTime = DateTime.Now
                     m_Portal.Trace.LogTiming("END ShowReport: " & Format(endTime, "HH:mm:ss.ffff"), CInt(endTime.Subtract(startTime).TotalMilliseconds))
                 End If
@@ -1263,7 +1263,7 @@ Namespace Reports
                             Dim settings As String = CStr(pm.Properties("Runtime_PrinterSetting_PageSettingsStream").Value)
                             If String.IsNullOrEmpty(settings) Then
                                 Dim mapName As String = CType(pm.Properties("PrinterMapping_Name").Value, String)
-                                BusinessItem.MsgBox(String.Format(GetCaptionByKey("PrintErrorNoLocalPrinterSettingsForMappingName"), mapName), "PrinterError", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                                BusinessItem.MsgBox(String.Format(GetCaptionByKey("PrintErrorNoLocalPrinterSettingsForMappingName"), mapName), "PrinterError", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                                 Return False
                             Else
                                 tmp.firstPageSettings = settings
@@ -1283,7 +1283,7 @@ Namespace Reports
                             Dim settings As String = CStr(pm.Properties("Runtime_PrinterSetting_PageSettingsStream").Value)
                             If String.IsNullOrEmpty(settings) Then
                                 Dim mapName As String = CType(pm.Properties("PrinterMapping_Name").Value, String)
-                                BusinessItem.MsgBox(String.Format(GetCaptionByKey("PrintErrorNoLocalPrinterSettingsForMappingName"), mapName), "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                                BusinessItem.MsgBox(String.Format(GetCaptionByKey("PrintErrorNoLocalPrinterSettingsForMappingName"), mapName), "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                                 Return False
                             Else
                                 tmp.nextPageSettings = settings
@@ -1313,7 +1313,7 @@ Namespace Reports
                 End If
                 Return defaultSettings
             Catch ex As Exception
-                Portal.CurrentInstance.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OK, Nothing, "")
+                Portal.CurrentInstance.Application.StartItem.MsgBox(ex.Message, "Prime", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly, Nothing, "")
                 Portal.CurrentInstance.Trace.Log(ex)
             Finally
                 If sr IsNot Nothing Then
@@ -1556,7 +1556,7 @@ Namespace Reports
                         PrintActiveReport(ShowPrinterDialog, UsePrinterName, numberOfCopies)
                     Case ReportType.Word
                         For i As Integer = 1 To numberOfCopies
-                            CType(m_Document, Word.Reports.ReportBase).Print(Tools.OfficeIntegration.Word.Document.PrintRange.All)
+                            CType(m_Document, Word.Reports.ReportBase).Print(Tools.OfficeIntegration.Word.Document.PrintRange.Document)
                         Next
                     Case ReportType.Excel
                         For i As Integer = 1 To numberOfCopies
@@ -1847,7 +1847,7 @@ Namespace Reports
                 End Select
             End If
             If NoDataFound Then
-                Me.BusinessItem.MsgBox("ReportPreviewNoDataChosen", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK, Nothing, "")
+                Me.BusinessItem.MsgBox("ReportPreviewNoDataChosen", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Else
                 If Me.Type = ReportType.ActiveReport Then
                     Me.FillTemplateInfos()

@@ -191,7 +191,7 @@ Namespace Reports
 
 
 				'Offset X
-				Dim pX = Me.Properties.Add("PrinterOffsetX_" & printerStr, BusinessProperty.BusinessPropertyDataTypeEnum.FloatingPoint, True)
+				Dim pX = Me.Properties.Add("PrinterOffsetX_" & printerStr, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 				' Stored in thousandths, so "1500" loads as 1.5; empty or non-numeric text leaves
 				' the property unset.
 				Dim PrnOffsetX As String = Me.Portal.User.GetPlattformSetting("PrinterMapping.OffsetX." & printerStr)
@@ -201,7 +201,7 @@ Namespace Reports
 				pX = Nothing
 
 				'Offset Y
-				Dim pY = Me.Properties.Add("PrinterOffsetY_" & printerStr, BusinessProperty.BusinessPropertyDataTypeEnum.FloatingPoint, True)
+				Dim pY = Me.Properties.Add("PrinterOffsetY_" & printerStr, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 				Dim PrnOffsetY As String = Me.Portal.User.GetPlattformSetting("PrinterMapping.OffsetY." & printerStr)
 				If Not PrnOffsetY = "" AndAlso IsNumeric(PrnOffsetY) Then
 					pY.Value = CDec(PrnOffsetY) / 1000D
@@ -243,7 +243,7 @@ Namespace Reports
 			For Each xElem In printerCodes
 				codes(j) = xElem
 				captions(j) = GetCaptionByKey(codes(j))
-				Dim bp As BusinessProperty = Properties.Add("PrinterName_" & codes(j), BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
+				Dim bp As BusinessProperty = Properties.Add("PrinterName_" & codes(j), BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 				' Each code gets its own copy of the list; only PRT_ uses li itself.
 				bp.ListItems = CType(li.Clone, BW2Browser.Tools.ListItems)
 				Dim prnName As String = Portal.User.GetPlattformSetting("PrinterMapping." & codes(j))
@@ -261,7 +261,7 @@ Namespace Reports
 			Array.Copy(codes, 0, codes, 1, codes.Length - 1)
 			codes(0) = "PRT_"
 
-			Dim firstBp As BusinessProperty = Properties.Add("PrinterName_" & codes(0), BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
+			Dim firstBp As BusinessProperty = Properties.Add("PrinterName_" & codes(0), BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
 			firstBp.ListItems = li
 			Dim firstPrn As String = Portal.User.GetPlattformSetting("PrinterMapping." & codes(0))
 			firstBp.ManagedValue = firstPrn
@@ -274,15 +274,15 @@ Namespace Reports
 
 			For i As Integer = 0 To codes.GetUpperBound(0)
 				Dim prnName As String = CType(Properties("PrinterName_" & codes(i)).Value, String)
-				Portal.User.SetPlattformSetting("PrinterMapping." & codes(i), BW2Browser.Infos.User.PlattformSettingLevel.User, prnName)
+				Portal.User.SetPlattformSetting("PrinterMapping." & codes(i), BW2Browser.Infos.User.PlattformSettingLevel.Portal, prnName)
 			Next
 
 
 			For i As Integer = 0 To printers.GetUpperBound(0)
 				' Saved as whole thousandths; Convert.ToInt32 rounds halves to even, so 1.2345
 				' becomes 1234. An unset value saves as 0.
-				Portal.User.SetPlattformSetting("PrinterMapping.OffsetX." & printers(i), BW2Browser.Infos.User.PlattformSettingLevel.User, CStr(Convert.ToInt32(CDec(Properties("PrinterOffsetX_" & printers(i)).Value) * 1000D)))
-				Portal.User.SetPlattformSetting("PrinterMapping.OffsetY." & printers(i), BW2Browser.Infos.User.PlattformSettingLevel.User, CStr(Convert.ToInt32(CDec(Properties("PrinterOffsetY_" & printers(i)).Value) * 1000D)))
+				Portal.User.SetPlattformSetting("PrinterMapping.OffsetX." & printers(i), BW2Browser.Infos.User.PlattformSettingLevel.Portal, CStr(Convert.ToInt32(CDec(Properties("PrinterOffsetX_" & printers(i)).Value) * 1000D)))
+				Portal.User.SetPlattformSetting("PrinterMapping.OffsetY." & printers(i), BW2Browser.Infos.User.PlattformSettingLevel.Portal, CStr(Convert.ToInt32(CDec(Properties("PrinterOffsetY_" & printers(i)).Value) * 1000D)))
 			Next
 
 			' Persisted once, after all printer codes and offsets are set.

@@ -72,9 +72,9 @@ Namespace SalesPurchaseBase
 			MyBase.OnCreate()
 
 			' Runtime-only values, each starting at 0.
-			Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True, PropertyInfo.ContentType.None, 0)
-			Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True, PropertyInfo.ContentType.None, 0)
-			Properties.Add("Runtime_Currency_ExchangeRate", BusinessProperty.BusinessPropertyDataTypeEnum.Double, True, PropertyInfo.ContentType.None, 0)
+			Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+			Properties.Add("Runtime_Currency_ExchangeRate", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True, PropertyInfo.ContentType.ctNormal, 0)
 			Menus.Add("ConfirmPaymentOrderItem", "ConfirmPaymentOrderItem", "PurchaseAdd", "")
 		End Sub
 
@@ -176,14 +176,14 @@ Namespace SalesPurchaseBase
 			' server's current time.
 			If Me.Properties("PaymentOrder_Status_Dimension_ID").HasChanged = True Then
 				If StatusId = Nortavex.Business.Constants.Purchase.Dimensions.DocumentStatusReleased.ID Then
-					dbs.AddIf(DBCondition.IsNotNull, "SELECT BankAccount_Ebics_ExternalConnector_ID FROM terpBankAccounts WHERE BankAccount_ID=" & CLng(Properties("PaymentOrder_BankAccount_ID").Value))
+					dbs.AddIf(DBCondition.NonEmpty, "SELECT BankAccount_Ebics_ExternalConnector_ID FROM terpBankAccounts WHERE BankAccount_ID=" & CLng(Properties("PaymentOrder_BankAccount_ID").Value))
 					dbs.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_ScheduledDate = DATEADD(SECOND, 15, GETDATE()) FROM terpJobEngineEntries WHERE JobEngineEntry_ProcessorCommand_ID IS NULL AND JobEngineEntry_ProcessorJob_ID=" & Nortavex.Business.Constants.Connectivity.Objects.JobDefinitionEbicsSendOrder.Id)
 					dbs.AddEndIf()
 				End If
 			End If
 		End Sub
 
-		<CallableAction(CallableActionMode.ManualOnly)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub Confirm()
 			ConfirmPaymentOrderLinesInteractive()
 		End Sub
@@ -208,7 +208,7 @@ WHERE {3}PaymentOrderItem_PaymentOrder_ID = {4}
 AND {5}PaymentOrderItem_Status IN (
 {6}
 ,{7}
-,{8})", Prefix(), Prefix(), Prefix(), Prefix(), ID, Prefix(), CInt(PaymentOrdersItemsStatus.Pending), CInt(PaymentOrdersItemsStatus.Confirmation), CInt(PaymentOrdersItemsStatus.Rejected))
+,{8})", Prefix(), Prefix(), Prefix(), Prefix(), ID, Prefix(), CInt(PaymentOrderItemStatus.Processing), CInt(PaymentOrderItemStatus.Successful), CInt(PaymentOrderItemStatus.Failed))
 
 						' Nothing means every open item of this order.
 						If itemIds IsNot Nothing Then
@@ -234,7 +234,7 @@ AND {5}PaymentOrderItem_Status IN (
 							' Rejected items are marked failed without a bank account check. The
 							' check runs per item, so items handled before it throws stay
 							' processed.
-							If itemsTable.GetValueAsInt32(i, Prefix() & "PaymentOrderItem_Status") = PaymentOrdersItemsStatus.Rejected Then
+							If itemsTable.GetValueAsInt32(i, Prefix() & "PaymentOrderItem_Status") = PaymentOrderItemStatus.Failed Then
 								p.ConfirmFailed(itemId, Nothing)
 							Else
 								If Not BankAccountAllowsInteractiveConfirmation() Then
@@ -258,7 +258,7 @@ AND {5}PaymentOrderItem_Status IN (
 		End Sub
 
 
-		<CallableAction(CallableActionMode.BackgroundProcessSecure)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub LoadStatusReport(ByVal aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
 			Dim ofd As New OpenFileDialog()
 			ofd.AddExtension = True
@@ -269,7 +269,7 @@ AND {5}PaymentOrderItem_Status IN (
 			ofd.Filter = "XML files (*.xml)|*.xml"
 			ofd.Multiselect = False
 
-			If ofd.ShowDialog = DialogResult.OK Then
+			If ofd.ShowDialog = System.Windows.Forms.DialogResult.OK Then
 				Dim result As String = ProcessPain002(File.ReadAllText(ofd.FileName), aci.GetCallingBusinessItem(False).Portal)
 				aci.GetCallingBusinessItem(False).ShowInformation(Of IInteractive)(result, "Prime", False, Nothing)
 			End If
@@ -295,7 +295,7 @@ AND {5}PaymentOrderItem_Status IN (
 								' during confirmation. An exception leaves the restriction as the
 								' base class set it.
 								If Me.ReadOnly Then
-									cea.Argument("Restriction") = Infos.ActionInfo.ActionRestrictionStyle.Disabled
+									cea.Argument("Restriction") = Infos.ActionInfo.ActionRestrictionStyle.Disable
 									cea.Handled = True
 								End If
 							Catch
@@ -311,7 +311,7 @@ AND {5}PaymentOrderItem_Status IN (
 			UpdateToolBar()
 		End Sub
 
-		<CallableAction(CallableActionMode.ManualOnly)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub SetDocumentStatus_Released()
 			' Changing the status locks the date through OnPropertyChanged. The following Save
 			' then sees the status change and reschedules the EBICS send job.
@@ -320,7 +320,7 @@ AND {5}PaymentOrderItem_Status IN (
 			Save()
 		End Sub
 
-		<CallableAction(CallableActionMode.BackgroundProcessSecure)>
+		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Sub ExportFiles(ByVal aci As BusinessObjects.ActionCallerInfo)
 			' Without selected IDs or a calling item there is nothing to export.
 			If aci.RelatedItemIDRange Is Nothing OrElse aci.RelatedItemIDRange.Length = 0 OrElse aci.GetCallingBusinessItem(False) Is Nothing Then Return
@@ -347,7 +347,7 @@ AND {5}PaymentOrderItem_Status IN (
 				Dim fileName As String = Nothing
 				Dim order As BusinessItem = Nothing
 				Try
-					order = p.OpenItem(orderId, BusinessItem.OpenStyle.Secure, Nothing)
+					order = p.OpenItem(orderId, BusinessItem.OpenStyle.Normal, Nothing)
 					fileName = CStr(order.Properties("PaymentOrder_FileName").Value)
 					File.WriteAllText(Path.Combine(exportFolder, fileName), CStr(order.Properties("PaymentOrder_File").Value))
 					' The export date is set only on the first export. A re-export keeps it and
@@ -380,7 +380,7 @@ AND {5}PaymentOrderItem_Status IN (
 			If errorBuilder.Length > 0 Then aci.GetCallingBusinessItem(False).ShowInformation(Of IInteractive)(errorBuilder.ToString(), "Prime", True, Nothing)
 		End Sub
 
-		<CallableAction(CallableActionMode.ManualOnly)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub DownloadEbicsOrderStatus()
 			' Status reports can be requested only for ISO 20022 payment files.
 			If Properties("PaymentOrder_PaymentFile_Type_Dimension_ID").ValueAsInt64 <> Constants.Finance.Dimensions.PaymentFileTypeIso20022.Id Then
@@ -390,8 +390,8 @@ AND {5}PaymentOrderItem_Status IN (
 
 				' The first query needs an upload in a state that still expects a report. The
 				' second query must find no existing status report request.
-				Dim sWhereClausePart1 = " AND EbicsTransaction_Type = " & EbicsTransactionType.Upload & " AND EbicsTransaction_Status_Dimension_ID IN (" & Constants.Finance.Dimensions.EbicsTransactionStatusSent.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusFinishedWithoutStatusReport.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusPendingForStatusReport.Id & ")"
-				Dim sWhereClausePart2 = " AND EbicsTransaction_Type = " & EbicsTransactionType.Pain002Request
+				Dim sWhereClausePart1 = " AND EbicsTransaction_Type = " & Nortavex.Connectivity.Ebics.EbicsTransactionType.Pain001 & " AND EbicsTransaction_Status_Dimension_ID IN (" & Constants.Finance.Dimensions.EbicsTransactionStatusSent.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusFinishedWithoutStatusReport.Id & ", " & Constants.Finance.Dimensions.EbicsTransactionStatusPendingForStatusReport.Id & ")"
+				Dim sWhereClausePart2 = " AND EbicsTransaction_Type = " & Nortavex.Connectivity.Ebics.EbicsTransactionType.Pain002
 				Dim sSql = "SELECT EbicsTransaction_Id, EbicsTransaction_Identifier, EbicsTransaction_ExternalConnector_Id " & " FROM terpEbicsTransactions " & " WHERE EbicsTransaction_PaymentOrder_ID=" & nPaymentOrderId
 				Dim sManySql() As String = New String() {sSql & sWhereClausePart1, sSql & sWhereClausePart2}
 
@@ -427,7 +427,7 @@ AND {5}PaymentOrderItem_Status IN (
 						' state.
 						s.AddMark("EbicsConnectorParamsXML")
 						Dim sWhere = "SELECT 1 " & " FROM [terpEbicsPaymentOrdersSyncStates] " & " WHERE EbicsPaymentOrderSyncState_ExternalConnector_ID=" & nEbicsExternalConnectorId & " AND NOT EbicsPaymentOrderSyncState_EbicsTransaction_ID IS NULL"
-						s.AddCheck(CheckType.NotExists, sWhere)
+						s.AddCheck(CheckType.Empty, sWhere)
 						' Clearing the mark means later failures carry no key and are rethrown
 						' unchanged in the handler.
 						s.AddMark("")

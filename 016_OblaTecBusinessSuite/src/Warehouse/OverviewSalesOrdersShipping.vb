@@ -120,14 +120,14 @@ Namespace Warehouse
                     ' takes both arrays in matching order.
                     itemIDs = m_DeliveryNoteGrid.GetSelectedIDs(BaseItemIDs)
 
-                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.ForEdit, Nothing, Nothing)
+                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.OpenForWrite, Nothing, Nothing)
                     Dim i As Integer
                     For i = 0 To bis.GetUpperBound(0)
                         bis(i).Properties("SalesDocument_Edit_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DocumentEditStatus.ID.Delivering
                     Next
 
                     ' All items are opened and changed first, then saved together after the loop.
-                    Portal.SaveAndCloseItems(bis, Nothing)
+                    Portal.SaveAndCloseItems(bis, pi:=Nothing)
                 End With
             Finally
                 Application.EndHourglass()
@@ -145,7 +145,7 @@ Namespace Warehouse
 
                     itemIDs = Me.m_DeliveryNoteGrid.GetSelectedIDs(BaseItemIDs)
 
-                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.ForEdit, Nothing, Nothing)
+                    Dim bis() As BusinessItem = Portal.OpenItems(itemIDs, BaseItemIDs, BusinessItem.OpenStyle.OpenForWrite, Nothing, Nothing)
                     Dim i As Integer
                     For i = 0 To bis.GetUpperBound(0)
                         bis(i).Properties("SalesDocument_Edit_Status_Dimension_ID").ManagedValue = SalesPurchaseBase.DocumentEditStatus.ID.Closed
@@ -154,7 +154,7 @@ Namespace Warehouse
                         OnDeliveryNoteShipping(bis(i))
                     Next
 
-                    Portal.SaveAndCloseItems(bis, Nothing)
+                    Portal.SaveAndCloseItems(bis, pi:=Nothing)
                 End With
             Finally
                 Application.EndHourglass()

@@ -12,7 +12,7 @@ Public Class ItemWorkCalendar
     Protected Overrides Sub OnCreate()
         MyBase.OnCreate()
         ' A runtime-only, read-only link set to the base currency ID.
-        Dim runtimeCurrencyId As BW2Browser.BusinessObjects.BusinessProperty = Properties.Add("Runtime_Currency_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Link, Finance.Objects.Currency.Guid, "", 0)
+        Dim runtimeCurrencyId As BW2Browser.BusinessObjects.BusinessProperty = Properties.Add("Runtime_Currency_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, Finance.Objects.Currency.Guid, "", 0)
         runtimeCurrencyId.Value = Nortavex.ContainerFactory.GetItem(Of Nortavex.Business.ICurrencyCalculator)(Nothing).BaseCurrency.Id
         runtimeCurrencyId.ReadOnly = True
     End Sub
@@ -51,7 +51,7 @@ Public Class ItemWorkCalendar
             ' The user may accept an overallocation. Declining cancels the save.
             Dim overalloc As Overallocation = empDisp.ValidateWorkCalendarAssignmentCreate(calAsg)
             If overalloc IsNot Nothing Then
-                If (Not ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, overalloc)) Then Throw New Exception("Operation cancelled")
+                If (Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(Me, overalloc)) Then Throw New Exception("Operation cancelled")
             End If
         Catch ex As AmbiguousCalendarAssignmentException
             Throw New BW2Browser.BusinessObjects.BW2CancelledException(BW2Browser.LocalizableMessageTranslator.Translate(ex.LocalizableMessage), Nothing)
@@ -83,13 +83,13 @@ Public Class ItemWorkCalendar
 
             Dim overalloc As Overallocation = empDisp.ValidateWorkCalendarAssignmentDelete(calAsg)
             If overalloc IsNot Nothing Then
-                If (Not ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(BOI.Portal.Application.StartItem, overalloc)) Then Throw New BW2Browser.BusinessObjects.BW2CancelledByUserException("User cancelled", Nothing)
+                If (Not Extensions.ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(BOI.Portal.Application.StartItem, overalloc)) Then Throw New BW2Browser.BusinessObjects.BW2CancelledByUserException("User cancelled", Nothing)
             End If
         Catch ex As Nortavex.LocalizableException
             ' Declining to continue throws a user cancel, which stops the delete.
             If (DeleteInfo.Portal.Application.OnWinFormsUIThread) Then
                 Dim msg As String = BW2Browser.LocalizableMessageTranslator.Translate(ex.LocalizableMessage) & " " & DeleteInfo.Portal.Translation.GetFieldCurrentCaption("ContinueAnyway", Nothing) & "?"
-                If BW2Browser.Application.MsgBox(BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", BW2Browser.Forms.MessageBoxStyle.Overall Or BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.Yes_No, Nothing, "") <> BW2Browser.Forms.MessageBoxButton.yes Then Throw New BW2Browser.BusinessObjects.BW2CancelledByUserException("User cancelled", Nothing)
+                If BW2Browser.Application.MsgBox(BW2Browser.Portal.CurrentInstance.Application.StartItem, msg, "Prime", BW2Browser.Forms.MessageBoxStyle.Information Or BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.YesNo, Nothing, "") <> BW2Browser.Forms.MessageBoxButton.yes Then Throw New BW2Browser.BusinessObjects.BW2CancelledByUserException("User cancelled", Nothing)
             End If
         End Try
     End Sub

@@ -219,6 +219,13 @@ Partial Public Class Table
             Return businessItemTextServiceLazy.Value
         End Get
     End Property
+    ''' <summary>
+    ''' The row whose first column holds the key (as GetRowIndex(key, 0)).
+    ''' </summary>
+    Public Function GetRowIndex(ByVal key As Object) As Integer
+        Return Me.GetRowIndex(key, 0)
+    End Function
+
     Public Function GetRowIndex(ByVal key As Object, ByVal ColumnName As String) As Integer
         If Me.Columns(ColumnName) = False Then Throw New ArgumentException("column doesn't exist: " & ColumnName)
         Return Me.GetRowIndex(key, Me.Columns.Column(ColumnName).m_Index)
@@ -1244,6 +1251,15 @@ Partial Public Class Table
             Next
         End If
     End Sub
+
+    ''' <summary>
+    ''' The value converted to T; an empty value (Nothing or DBNull) gives T's default.
+    ''' </summary>
+    Public Function GetValue(Of T)(ByVal RowIndex As Integer, ByVal ColumnName As String) As T
+        Dim value As Object = GetValue(RowIndex, ColumnName)
+        If value Is Nothing OrElse TypeOf value Is DBNull Then Return Nothing
+        Return CType(Convert.ChangeType(value, GetType(T), Globalization.CultureInfo.InvariantCulture), T)
+    End Function
 
     Public Function GetValue(ByVal RowIndex As Integer, ByVal ColumnName As String) As Object
         Dim col As Column

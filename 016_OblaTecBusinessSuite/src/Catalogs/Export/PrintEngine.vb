@@ -323,7 +323,7 @@ Namespace Catalogs.Export
 							' Each item is opened read-only and closed in Finally, even when
 							' replacement fails or is cancelled.
 							Try
-								itm = m_Engine.BusinessItem.OpenItem(CLng(itemID), BusinessItem.OpenStyle.ReadOnly, Nothing)
+								itm = m_Engine.BusinessItem.OpenItem(CLng(itemID), BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 								WD.ReplaceBW2PlaceHolders(itm, CType(ReplaceItems(itemID), String), AdditionalFields, tags)
 								If m_Engine.Progress.Cancelled Then Throw New BW2CancelledException("UserCancelled", Nothing)
 							Finally
@@ -346,7 +346,7 @@ Namespace Catalogs.Export
 					m_WordApp.InnerApplication.ActiveWindow.View.Type = 3
 
 					If Extension = PrintEngine.OutputFormat.Doc Then
-						WD.SaveAs(PrintFilesPath & "\" & FileName & GetFileExtension(PrintEngine.OutputFormat.Doc), Word.Document.SaveFormat.Doc)
+						WD.SaveAs(PrintFilesPath & "\" & FileName & GetFileExtension(PrintEngine.OutputFormat.Doc), Word.Document.SaveFormat.Document)
 					Else
 						WD.SaveAs(PrintFilesPath & "\" & FileName & GetFileExtension(PrintEngine.OutputFormat.HTML), Word.Document.SaveFormat.HTML)
 					End If
@@ -452,7 +452,7 @@ Namespace Catalogs.Export
 			Dim ColumnBreaks As Word.Range() = Word.Range.FindRanges(WD, "||ColumnBreak||")
 			For Each br As Word.Range In ColumnBreaks
 				tmNr += 1
-				br.InsertBreak(BreakType.SectionBreakContinuous)
+				br.InsertBreak(BreakType.SectionContinuous)
 			Next
 			If Portal.LogGetTables Then
 				Dim m As DateTime = DateTime.Now
@@ -577,7 +577,7 @@ Namespace Catalogs.Export
 			Try
 				m_Engine.IncreaseProgress(m_Engine.BusinessItem.GetCaptionByKey("OpenTemplates"), "")
 
-				itm = m_Engine.BusinessItem.OpenItem(m_Engine.CatalogID, BusinessItem.OpenStyle.ReadOnly, Nothing)
+				itm = m_Engine.BusinessItem.OpenItem(m_Engine.CatalogID, BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 
 				Dim tpl As Attachment = Nothing
 				itm.Attachments.Fill()
@@ -617,7 +617,7 @@ Namespace Catalogs.Export
 					dimensionsIDs(i) = tb.GetValue(i, "Dimension_ID")
 					dimensionsBOIDs(i) = tb.GetValue(i, "Dimension_BOID")
 				Next
-				Dim dimensions() As BusinessItem = m_Engine.BusinessItem.Portal.OpenItems(dimensionsIDs, dimensionsBOIDs, BusinessItem.OpenStyle.ReadOnly, m_Engine.BusinessItem.Application.ProgressBarProvider, Nothing)
+				Dim dimensions() As BusinessItem = m_Engine.BusinessItem.Portal.OpenItems(dimensionsIDs, dimensionsBOIDs, BusinessItem.OpenStyle.OpenReadOnly, m_Engine.BusinessItem.Application.ProgressBarProvider, Nothing)
 				Try
 
 					For d As Integer = 0 To dimensions.GetUpperBound(0)
@@ -766,7 +766,7 @@ Namespace Catalogs.Export
 				Return idx
 			End If
 
-			m_tbStructure.Filters.Add(m_tbStructure.Columns("CatalogStructure_Parent_CatalogStructure_ID").Index, FilterOperator.Equal, ID, False, False)
+			m_tbStructure.Filters.Add(m_tbStructure.Columns.Column("CatalogStructure_Parent_CatalogStructure_ID").Index, FilterOperator.Equal, ID, False, False)
 			m_tbStructure.Filters.Filter()
 
 			idx = New Long(m_tbStructure.RowCount - 1) {}
@@ -807,7 +807,7 @@ Namespace Catalogs.Export
 						ChapterPrintInfos.Add(prtInfo)
 						totalCount += (prtInfo.GetUpperBound(0) + 1) * Count
 					Next
-				Case Dialog.DialogBase.Range.OnlyCurrent, Dialog.DialogBase.Range.CurrentWithSubElements
+				Case Dialog.DialogBase.Range.OnlyCurrent, Dialog.DialogBase.Range.FromCurrent
 					Dim idx As Integer = GetCatalogStructureRowIndex(m_Engine.BusinessItem.ID)
 					Dim objtype As CatalogElement.Type = GetCatalogStructureType(idx)
 					' Only groupings, custom elements and product families expand to their
@@ -977,7 +977,7 @@ Namespace Catalogs.Export
 				Else
 					itemtext = m_Engine.BusinessItem.Portal.Cache.GetItemText(ID, TranslationFormat)
 				End If
-				itemtext = StringFunctions.CleanText(itemtext)
+				itemtext = OblaTec.BW2Browser.Tools.StringFunctions.CleanText(itemtext)
 
 				itemtext = ValidateFileNamePart(itemtext)
 				If itemtext <> "" Then
@@ -1086,7 +1086,7 @@ Namespace Catalogs.Export
 
 				m_WordApp.InnerApplication.ActiveWindow.View.Type = 3
 				If Extension = PrintEngine.OutputFormat.Doc Then
-					wd.SaveAs(FileName & GetFileExtension(PrintEngine.OutputFormat.Doc), Word.Document.SaveFormat.Doc)
+					wd.SaveAs(FileName & GetFileExtension(PrintEngine.OutputFormat.Doc), Word.Document.SaveFormat.Document)
 				Else
 					wd.SaveAs(FileName & GetFileExtension(PrintEngine.OutputFormat.HTML), Word.Document.SaveFormat.HTML)
 				End If
@@ -1142,10 +1142,10 @@ Namespace Catalogs.Export
 							' The first existing part becomes the base document and never goes
 							' through BeforeInsert or AfterInsert, so it cannot open a column run.
 							If merged Is Nothing Then
-								merged = m_WordApp.AddDocument(fileName2Add, AccessMethod.NewDocument)
+								merged = m_WordApp.AddDocument(fileName2Add, AccessMethod.CreateOrOverride)
 								m_WordApp.InnerApplication.ActiveWindow.View.Type = 1
 							Else
-								Dim w As Word.Document = merged.Application.AddDocument(fileName2Add, AccessMethod.NewDocument)
+								Dim w As Word.Document = merged.Application.AddDocument(fileName2Add, AccessMethod.CreateOrOverride)
 								merged.Application.InnerApplication.ActiveWindow.View.Type = 1
 								Try
 
@@ -1303,7 +1303,7 @@ Namespace Catalogs.Export
 		Private Sub BeforeInsert(ByVal WD As Word.Document, ByVal r As Word.Range, ByVal ToNextPage As Boolean, ByVal CurrentColsCount As Integer, ByRef ColsCount As Integer, ByRef InColumnModus As Boolean)
 			Dim needInsertnewSection As Boolean = False
 			If ToNextPage Then
-				AddBreak(WD, r, BreakType.SectionBreakNextPage)
+				AddBreak(WD, r, BreakType.SectionNextPage)
 				If InColumnModus Then
 					InColumnModus = False
 					needInsertnewSection = True
@@ -1311,14 +1311,14 @@ Namespace Catalogs.Export
 			Else
 				If InColumnModus Then
 					If ColsCount < CurrentColsCount Then
-						AddBreak(WD, r, BreakType.SectionBreakContinuous)
+						AddBreak(WD, r, BreakType.SectionContinuous)
 					Else
 						InColumnModus = False
-						AddBreak(WD, r, BreakType.SectionBreakEven)
+						AddBreak(WD, r, BreakType.SectionEvenPage)
 						needInsertnewSection = True
 					End If
 				Else
-					AddBreak(WD, r, BreakType.SectionBreakEven)
+					AddBreak(WD, r, BreakType.SectionEvenPage)
 				End If
 			End If
 			' Split is called with 1 here and with the part's column count in AfterInsert.
@@ -1384,7 +1384,7 @@ Namespace Catalogs.Export
 							idx(j) = tb.GetValue(j, 0)
 							typ(j) = tb.GetValue(j, 1)
 						Next
-						Dim itms() As BusinessItem = m_Engine.BusinessItem.Portal.OpenItems(idx, typ, BusinessItem.OpenStyle.ReadOnly, m_Engine.Progress, Nothing)
+						Dim itms() As BusinessItem = m_Engine.BusinessItem.Portal.OpenItems(idx, typ, BusinessItem.OpenStyle.OpenReadOnly, m_Engine.Progress, Nothing)
 						Try
 							For j As Integer = 0 To itms.GetUpperBound(0)
 								Dim doc As DocumentBase = itms(j)
@@ -1395,7 +1395,7 @@ Namespace Catalogs.Export
 							m_Engine.BusinessItem.Portal.CloseItems(itms, m_Engine.Progress)
 						End Try
 					Else
-						Dim doc As DocumentBase = m_Engine.BusinessItem.Portal.OpenItem(tb.GetValue(0, 0), BusinessItem.OpenStyle.ReadOnly, Nothing)
+						Dim doc As DocumentBase = m_Engine.BusinessItem.Portal.OpenItem(tb.GetValue(0, 0), BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 						Try
 							FileManager.ForceMove(doc.GetDocumentCopy, folder & "\" & doc.DisplayFilename)
 						Finally
@@ -1480,7 +1480,7 @@ Namespace Catalogs.Export
 			Try
 				If GetCatalogStructureTemplateID(ElementID) <> 0 Then Return True
 
-				If oArgItem Then itm = m_Engine.BusinessItem Else itm = m_Engine.BusinessItem.OpenItem(ElementID, BusinessItem.OpenStyle.ReadOnly, Nothing)
+				If oArgItem Then itm = m_Engine.BusinessItem Else itm = m_Engine.BusinessItem.OpenItem(ElementID, BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 				itm.Attachments.Fill()
 				If itm.Attachments.Count > 0 Then
 					Dim docExt As String = GetFileExtension(Extension)
@@ -1730,7 +1730,7 @@ Namespace Catalogs.Export
 					If oArgItem Then
 						itm = m_Engine.BusinessItem
 					Else
-						itm = m_Engine.BusinessItem.OpenItem(ElementID, BusinessItem.OpenStyle.ReadOnly, Nothing)
+						itm = m_Engine.BusinessItem.OpenItem(ElementID, BusinessItem.OpenStyle.OpenReadOnly, Nothing)
 					End If
 
 					itm.Attachments.Fill()

@@ -66,13 +66,13 @@ Namespace Financials.Creditors
     <Description("Initialisierung der Properties und Menues.")>
     Protected Overrides Sub OnCreate()
       MyBase.OnCreate()
-      Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.PK, True)
-      Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.PK, True)
-      Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.PK, True)
-      Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.PK, True)
-      Properties.Add("Runtime_DebtorRelationGuid", BusinessProperty.BusinessPropertyDataTypeEnum.String, True)
-      Properties.Add("Runtime_Saldo_Total", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
-      Properties.Add("Runtime_Saldo_Negativ", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, True)
+      Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
+      Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
+      Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
+      Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
+      Properties.Add("Runtime_DebtorRelationGuid", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
+      Properties.Add("Runtime_Saldo_Total", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+      Properties.Add("Runtime_Saldo_Negativ", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
       Menus.Add("SavePaymentClose", "SavePaymentClose", "flag-complete")
       Menus.Add("AddItems", "AddItemToPayment", "arrowdown")
       Menus.Add("RemoveItem", "RemoveItemFromPayment", "arrowup")
@@ -213,7 +213,7 @@ AND PurchaseDocument_DebtorRelationGuid='" & Replace(DeborRelationGuid, "'", "''
           Dim earliestClearingDate As Date = GetEarliestPossibleClearingDate()
           ' Dates before the earliest possible clearing date cannot be entered. A result of
           ' Date.MinValue is treated as no date given, so nothing is cleared.
-          Dim selectedDate As Date = Portal.InputDate(Me, "EnterClearingPaymentDate", earliestClearingDate, earliestClearingDate, Date.MaxValue, "EnterClearingPaymentDateTitle", "msgbox2", Nothing)
+          Dim selectedDate As Date = OblaTec.BW2Browser.Application.InputDate(Me, "EnterClearingPaymentDate", earliestClearingDate, earliestClearingDate, Date.MaxValue, "EnterClearingPaymentDateTitle", "msgbox2", Nothing)
           If selectedDate > Date.MinValue Then
             Dim clearingService As ICreditorClearingService = ContainerFactory.GetItem(Of ICreditorClearingService)()
             Dim parameters As ClearingParameters = CreateClearingParameters()

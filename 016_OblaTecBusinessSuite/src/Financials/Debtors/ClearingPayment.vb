@@ -79,13 +79,13 @@ Namespace Financials.Debtors
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 			Dim menutmp As InfoMenuItem
-			Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True) ' Konto
-			Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True) ' Währung
-			Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True) ' Mandant
-			Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, True) ' Unternehmen
-			Properties.Add("Runtime_DebtorRelationGuid", BusinessProperty.BusinessPropertyDataTypeEnum.ObjectLink, True)
-			Properties.Add("Runtime_Saldo_Total", BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True)
-			Properties.Add("Runtime_Saldo_Negativ", BusinessProperty.BusinessPropertyDataTypeEnum.Currency, True)
+			Properties.Add("Runtime_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True) ' Konto
+			Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True) ' Währung
+			Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True) ' Mandant
+			Properties.Add("Runtime_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True) ' Unternehmen
+			Properties.Add("Runtime_DebtorRelationGuid", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True)
+			Properties.Add("Runtime_Saldo_Total", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
+			Properties.Add("Runtime_Saldo_Negativ", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, True)
 			Menus.Add("Close", "Close")
 			Menus.Add("SavePaymentClose", "SavePaymentClose", "flag-complete")
 			Menus.Add("AddItems", "AddItemToPayment", "arrowdown")
@@ -95,7 +95,7 @@ Namespace Financials.Debtors
 			menutmp = Menus.AddInfoMenuItem("Saldo:", "Saldo:")
 			menutmp.SetSize(0)
 			menutmp.AutoSize = True
-			menutmp.Alignment = TextAlignment.LeftCenter
+			menutmp.Alignment = TextAlignment.Left
 			Menus.AddInfoMenuItem("Saldo", "")
 		End Sub
 
@@ -166,7 +166,7 @@ Namespace Financials.Debtors
 		Protected Overrides Sub OnFillToolBar()
 			MyBase.OnFillToolBar()
 
-			Host.ToolBar.Add(Menus("Close"), True, ToolBarView.TV_CELL_LEFT)
+			Host.ToolBar.Add(Menus("Close"), True, 0)
 		End Sub
 
 		Protected Overrides Sub OnDispose()
@@ -262,7 +262,7 @@ Namespace Financials.Debtors
 					End If
 
 					Dim earliestPossibleClearingDate = GetEarliestPossibleClearingDate()
-					Dim parameters = SettleDocumentsParameters.GetValues(Me, CompanyId, Sales.Objects.ReductionOfRevenues.Id, earliestPossibleClearingDate)
+					Dim parameters = SettleDocumentsParameters.GetValues(Me, CompanyId, Nortavex.Business.Constants.Sales.Objects.ReductionOfRevenues.Id, earliestPossibleClearingDate)
 					If Not IsNothing(parameters) Then
 						Dim clearingParameters = CreateClearingParameters()
 						clearingParameters.ClearingDate = parameters.PaymentDate
@@ -274,7 +274,7 @@ Namespace Financials.Debtors
 					End If
 				Case "CreateAdditionalRevenue"
 					Dim clearingDate As DateTime = GetEarliestPossibleClearingDate()
-					Dim parameters = SettleDocumentsParameters.GetValues(Me, CompanyId, Sales.Objects.AdditionalRevenue.Id, clearingDate)
+					Dim parameters = SettleDocumentsParameters.GetValues(Me, CompanyId, Nortavex.Business.Constants.Sales.Objects.AdditionalRevenue.Id, clearingDate)
 					If Not IsNothing(parameters) Then
 						Dim clearingParameters = CreateClearingParameters()
 						clearingParameters.ClearingDate = parameters.PaymentDate
@@ -381,7 +381,7 @@ Namespace Financials.Debtors
 			Menu = Nothing
 		End Sub
 
-		<CallableAction(CallableActionMode.Callable)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub AddItems()
 			Dim TG1 As TreeGrid = CType(Host.Control("TG1"), TreeGrid)
 			' Each call moves every row of the open list whose debtor relation matches this value,
@@ -397,7 +397,7 @@ Namespace Financials.Debtors
 			RefreshData()
 		End Sub
 
-		<CallableAction(CallableActionMode.Callable)>
+		<CallableAction(CallableActionMode.None)>
 		Public Sub RemoveItems()
 			Dim TG2 As TreeGrid = CType(Host.Control("TG2"), TreeGrid)
 			m_ids.Remove(TG2.SelectedItemID)

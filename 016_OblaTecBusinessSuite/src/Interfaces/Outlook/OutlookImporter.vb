@@ -55,7 +55,7 @@ Namespace Interfaces.Outlook
             Return id
         End Function
 
-        <CallableAction(CallableActionMode.OnDemand)> _
+        <CallableAction(CallableActionMode.None)> _
         Public Sub ImportInbox()
             Me.m_stop = False
             If Visible Then
@@ -209,7 +209,7 @@ Namespace Interfaces.Outlook
 
                                         If countAtt > 0 Then
                                             For iatt As Int32 = 1 To current.Attachments.Count
-                                                Dim TempPath As String = Portal.TempPath & Guid.NewGuid.ToString & "\"
+                                                Dim TempPath As String = Portal.TempPath & System.Guid.NewGuid.ToString & "\"
                                                 Directory.CreateDirectory(TempPath)
                                                 Dim ffNameTemp As String = TempPath & current.Attachments.Item(iatt).FileName
                                                 current.Attachments.Item(iatt).SaveAsFile(ffNameTemp)
@@ -416,7 +416,7 @@ Namespace Interfaces.Outlook
                                             End If
 
                                             If foundImageAtt Then
-                                                Dim TempPath As String = Me.Application.StartupPath & "\" & Guid.NewGuid.ToString & "\"
+                                                Dim TempPath As String = Me.Application.StartupPath & "\" & System.Guid.NewGuid.ToString & "\"
                                                 Directory.CreateDirectory(TempPath)
                                                 Dim ffNameTemp As String = TempPath & current.Attachments.Item(iatt).FileName
                                                 Try
@@ -446,7 +446,7 @@ se:
                                         If countAtt > 0 Then
                                             For iatt As Int32 = 1 To current.Attachments.Count
                                                 If Not (b_isAtt(iatt)) Then
-                                                    Dim TempPath As String = Portal.TempPath & Guid.NewGuid.ToString & "\"
+                                                    Dim TempPath As String = Portal.TempPath & System.Guid.NewGuid.ToString & "\"
                                                     Directory.CreateDirectory(TempPath)
                                                     Dim ffNameTemp As String = TempPath & current.Attachments.Item(iatt).FileName
                                                     current.Attachments.Item(iatt).SaveAsFile(ffNameTemp)
@@ -506,7 +506,7 @@ se:
             If Me.m_running Then cancel = True
         End Sub
         Protected Overrides Sub OnCreate()
-            Me.Properties.Add("Runtime_ImportInboxCompleted", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, True, Nothing, 0)
+            Me.Properties.Add("Runtime_ImportInboxCompleted", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, Nothing, 0)
         End Sub
 
         Private Sub CreatePrivateIdentifier(DBS As OblaTec.BW2Browser.Database.DBScript, BItem As OblaTec.BW2Browser.BusinessObjects.BusinessItem, FolderID As Int64)

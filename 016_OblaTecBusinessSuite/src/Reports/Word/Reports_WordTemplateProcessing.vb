@@ -28,7 +28,7 @@ Namespace Reports.Word
 
 #Region "Constructor"
 			Sub New(ByVal R As ReportEngine)
-				MyBase.New(R.Portal, R.ReportFile, BW2Browser.Tools.OfficeIntegration.AccessMethod.Readwrite)
+				MyBase.New(R.Portal, R.ReportFile, BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 				Me.m_RE = R
 			End Sub
 #End Region
@@ -43,7 +43,7 @@ Namespace Reports.Word
 			Public Overridable Overloads Sub ReplaceBW2PlaceHolders(ByVal BItem As BW2Browser.BusinessObjects.BusinessItem, ByVal IDs As Long())
 				If Not IDs Is Nothing AndAlso IDs.GetUpperBound(0) >= 0 Then
 					For i As Integer = 0 To IDs.GetUpperBound(0)
-						Dim BI As BW2Browser.BusinessObjects.BusinessItem = BItem.OpenItem(IDs(i), BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Readonly)
+						Dim BI As BW2Browser.BusinessObjects.BusinessItem = BItem.OpenItem(IDs(i), BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly)
 						Try
 							MyBase.ReplaceBW2PlaceHolders(BI, "")
 						Catch ex As Exception
@@ -76,7 +76,7 @@ Namespace Reports.Word
 
 #Region "Constructor"
 		Sub New(ByVal R As ReportEngine)
-			MyBase.New(R.Portal, R.ReportFile, BW2Browser.Tools.OfficeIntegration.AccessMethod.Readwrite)
+			MyBase.New(R.Portal, R.ReportFile, BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 			Me.m_RE = R
 		End Sub
 #End Region

@@ -48,7 +48,7 @@ Namespace Sales.Documents
         ''' </remarks>
         Public Sub New(ByVal salesDocumentId As Long, ByVal salesDocumentItemIds As IEnumerable(Of Long))
             m_OwnsDocument = True
-            m_biSalesDocument = Portal.CurrentInstance.OpenItem(salesDocumentId, BusinessItem.OpenStyle.DefaultUI, Nothing)
+            m_biSalesDocument = Portal.CurrentInstance.OpenItem(salesDocumentId, BusinessItem.OpenStyle.Normal, Nothing)
             ' If loading fails, the document opened here is closed before rethrowing, so a failed
             ' construction never leaves it open.
             Try
@@ -82,9 +82,9 @@ Namespace Sales.Documents
                     ' repeated id is added twice.
                     Me.AddItem(CreateSalesPackingDocumentItem(m_biSalesDocument, salesDocumentItemId))
                 Next
-                ts.TraceEvent(Diagnostics.TraceEventType.Verbose, 0, "Loaded sales document {0} into a packing document with {1} from total {2} product document items", CInt(m_biSalesDocument.Properties("SalesDocument_Number").Value), Me.ItemCount, m_TotalDocumentItemCount)
+                ts.TraceEvent(System.Diagnostics.TraceEventType.Verbose, 0, "Loaded sales document {0} into a packing document with {1} from total {2} product document items", CInt(m_biSalesDocument.Properties("SalesDocument_Number").Value), Me.ItemCount, m_TotalDocumentItemCount)
             Catch ex As Exception
-                ts.TraceEvent(Diagnostics.TraceEventType.Error, 0, "Failed to load sales document items into packing document: {0}", ex)
+                ts.TraceEvent(System.Diagnostics.TraceEventType.Error, 0, "Failed to load sales document items into packing document: {0}", ex)
                 ' Closes the items already added, so a partial load does not leave them open. The
                 ' rethrow keeps the original exception.
                 CloseDocumentItems()
@@ -155,7 +155,7 @@ Namespace Sales.Documents
 
                 ' Opened as a product line under the given document. The check below rejects items
                 ' belonging to another document.
-                m_biSalesDocumentItem = biSalesDocument.OpenItem(salesDocumentItemId, Nortavex.Business.Constants.Sales.Objects.ProductLine.Id, BusinessItem.OpenStyle.DefaultUI)
+                m_biSalesDocumentItem = biSalesDocument.OpenItem(salesDocumentItemId, Nortavex.Business.Constants.Sales.Objects.ProductLine.Id, BusinessItem.OpenStyle.Normal)
                 Dim salesDocumentId = CLng(m_biSalesDocumentItem.Properties("SalesDocumentItem_SalesDocument_ID").Value)
                 If salesDocumentId <> biSalesDocument.ID Then
                     Throw New InvalidOperationException(String.Format("Wrong document id in sales document item. Item id {0}, expected document id: {1}, actual document id: {2}", salesDocumentItemId, biSalesDocument.ID, salesDocumentId))
@@ -170,7 +170,7 @@ Namespace Sales.Documents
                 Try
                     m_biSalesDocumentItem.Close()
                 Catch ex As Exception
-                    ts.TraceEvent(Diagnostics.TraceEventType.Error, 0, "Failed to close sales document item from a packing document item: {0}", ex)
+                    ts.TraceEvent(System.Diagnostics.TraceEventType.Error, 0, "Failed to close sales document item from a packing document item: {0}", ex)
                 End Try
             End Sub
 

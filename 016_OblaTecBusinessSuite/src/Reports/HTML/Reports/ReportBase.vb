@@ -104,14 +104,14 @@ Namespace Reports.HTML.Reports
                 End Try
             Else
                 ' direct print
-                Dim _W As Word.Application = ReportEngine.WordApplication
-                Dim _D As Word.Document = Nothing
+                Dim _W As OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application = ReportEngine.WordApplication
+                Dim _D As OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document = Nothing
                 Try
                     If _W Is Nothing Then
-                        _W = New Word.Application(ReportEngine.Portal)
+                        _W = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application(ReportEngine.Portal)
                     End If
-                    _D = _W.AddDocument(m_FileName, AccessMethod.WinAPI)
-                    _D.Print(Word.Document.PrintRange.wdPrintAllDocument, "", "", "")
+                    _D = _W.AddDocument(m_FileName, AccessMethod.Open)
+                    _D.Print(OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document.PrintRange.Document, "", "", "")
                 Catch ex As Exception
                     ' Direct print errors are logged only; the user sees no message.
                     ReportEngine.Portal.Trace.Log(ex.Message, ReportEngine.BusinessItem)

@@ -109,14 +109,14 @@ Public Class HolidayReport
         '- Consolidated table data
         '--------------------------------------------------------------------------------------------
         Dim NewTableDetail As New Tools.Table
-        NewTableDetail.Columns.Add("Service_Date_Year", DataTypeEnum.Integer)
-        NewTableDetail.Columns.Add("QuantityIssued", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HolidayBalance", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HolidayCarryOver", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HolidaysTotal", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HolidaysRemaining", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("HoursPerDay", DataTypeEnum.Decimal)
-        NewTableDetail.Columns.Add("DaysIssued", DataTypeEnum.Decimal)
+        NewTableDetail.Columns.Add("Service_Date_Year", DataTypeEnum.tInteger)
+        NewTableDetail.Columns.Add("QuantityIssued", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HolidayBalance", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HolidayCarryOver", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HolidaysTotal", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HolidaysRemaining", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("HoursPerDay", DataTypeEnum.tDecimal)
+        NewTableDetail.Columns.Add("DaysIssued", DataTypeEnum.tDecimal)
 
         Dim yearFrom, yearUntil As Integer
         Dim tYear As Tuple(Of Integer, Integer) = Me.CalculateYearInterval(HistHolidayData, ConsolidatedData)
@@ -182,7 +182,7 @@ Public Class HolidayReport
         Me.TableDetail.SortIndexes.Clear()
         ' Years are sorted as strings, which matches numeric order only while all years have four
         ' digits.
-        Me.TableDetail.SortIndexes.Add("Service_Date_Year", False, Tools.SortAsDataTypes.String)
+        Me.TableDetail.SortIndexes.Add("Service_Date_Year", False, Tools.SortAsDataTypes.asString)
         Me.TableDetail.SortIndexes.Sort()
 
     End Sub

@@ -27,12 +27,12 @@ Namespace Reports.ActiveReport.Reports.Projects
 			Dim t As New Table()
 			' Only levels 1 to 4 get columns. Activities take the level below their task.
 			For l As Integer = 1 To 4
-				t.Columns.Add("GH" & l & "Code", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "Name", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "Person", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "Status", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "DateSpan", BW2Global.DataTypeEnum.String)
-				t.Columns.Add("GH" & l & "Type", BW2Global.DataTypeEnum.Integer)
+				t.Columns.Add("GH" & l & "Code", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "Name", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "Person", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "Status", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "DateSpan", BW2Global.DataTypeEnum.tString)
+				t.Columns.Add("GH" & l & "Type", BW2Global.DataTypeEnum.tInteger)
 			Next
 
 			' The table starts with one empty row, which the first task fills.
@@ -82,7 +82,7 @@ Namespace Reports.ActiveReport.Reports.Projects
 
 				' The filter limits the table to this task's activities. Finally clears it so the
 				' next task sees all rows again.
-				ActivitiesTable.Filters.Add(ActivitiesTable.Columns.Column("Activity_ProjectTask_ID").Index, FilterOperator.Equality, ProjectTaskID, False, False)
+				ActivitiesTable.Filters.Add(ActivitiesTable.Columns.Column("Activity_ProjectTask_ID").Index, FilterOperator.equal, ProjectTaskID, False, False)
 				ActivitiesTable.Filters.Filter()
 				If ActivitiesTable.RowCount <= 0 Then Return
 
