@@ -4,7 +4,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 using Nortavex.Business.ERP.Services;
 using Nortavex.ObjectModel;
 using BW2Browser = OblaTec.BW2Browser;

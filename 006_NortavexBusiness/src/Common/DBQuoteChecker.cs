@@ -6,7 +6,7 @@ using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Common;
+using static Nortavex.Business.Constants.Common;
 
 namespace Nortavex.Business.Common
 {

@@ -2,9 +2,9 @@ using System;
 using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.Accounts.Objects;
-using Nortavex.Business.Constants.Activities.Objects;
-using Nortavex.Business.Constants.Organization.Objects;
+using static Nortavex.Business.Constants.Accounts.Objects;
+using static Nortavex.Business.Constants.Activities.Objects;
+using static Nortavex.Business.Constants.Organization.Objects;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Common

@@ -3,8 +3,8 @@ using System.Globalization;
 using System.Linq;
 using OblaTec.BW2Browser;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Accounts.Objects;
-using Nortavex.Business.Constants.Organization.Objects;
+using static Nortavex.Business.Constants.Accounts.Objects;
+using static Nortavex.Business.Constants.Organization.Objects;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Common

@@ -5,7 +5,7 @@ using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants.Reports.Groups;
+using static Nortavex.Business.Constants.Reports.Groups;
 using OblaTec.BusinessSuite.Reports;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Infos;

@@ -5,7 +5,7 @@ using System.Threading.Tasks;
 using OblaTec.BW2Global;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 
 namespace Nortavex.Business.Finance
 {

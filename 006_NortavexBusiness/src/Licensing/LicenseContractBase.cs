@@ -5,11 +5,11 @@ namespace Nortavex.Business.Licensing
     using System.Diagnostics;
     using System.Threading.Tasks;
     using OblaTec.BW2Browser.BusinessObjects;
-    using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+    using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
     using OblaTec.BW2Browser.Database;
     using OblaTec.BW2Browser.Forms;
     using OblaTec.BW2Browser.Infos;
-    using OblaTec.BW2Browser.Infos.PropertyInfo;
+    using static OblaTec.BW2Browser.Infos.PropertyInfo;
     using OblaTec.BW2Browser.Tools;
     using OblaTec.BusinessSuite;
     using Nortavex.Business.License;

@@ -9,7 +9,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Explorer;
 using OblaTec.BW2Browser.FormManager;
-using OblaTec.BW2Browser.ImageCache;
+using static OblaTec.BW2Browser.ImageCache;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Queries;
 using OblaTec.BW2Global;

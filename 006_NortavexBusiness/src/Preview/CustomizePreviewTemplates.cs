@@ -2,7 +2,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BusinessObjects.BusinessItem;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 using OblaTec.BW2Browser.BusinessObjects.PropertyCache;
 using OblaTec.BW2Browser.BusinessObjects.Util.MemberResolvers;
 using OblaTec.BW2Browser.Database;

@@ -6,7 +6,7 @@ using System.Drawing;
 using System.Data;
 using System.Threading.Tasks;
 using System.Windows.Forms;
-using Nortavex.Business.Constants.Organization;
+using static Nortavex.Business.Constants.Organization;
 using Nortavex.Business.Preview.Activity;
 using Nortavex.ObjectModel;
 using Nortavex.Previews;

@@ -6,7 +6,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants.Accounts;
+using static Nortavex.Business.Constants.Accounts;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.CRM.Accounts

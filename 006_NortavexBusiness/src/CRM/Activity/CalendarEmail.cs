@@ -16,7 +16,7 @@ using Nortavex.Business;
 using Nortavex.Business.CRM.Activity.Appointments;
 using Nortavex.Business.CRM.Activity.Appointments.AttendeeEvents;
 using Nortavex.Business.CRM.Documents;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.EmailAccountInfos;
 using Nortavex.Business.Recurrence;
 using Nortavex.Controls;

@@ -14,7 +14,7 @@ using OblaTec.BusinessSuite.Activities;
 using Prime.PluginContracts;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.App.Email;
-using Nortavex.Business.Constants.Common;
+using static Nortavex.Business.Constants.Common;
 using Nortavex.Business.CRM.Documents;
 using Nortavex.Business.CRM.Email;
 using Nortavex.Controls;

@@ -3,7 +3,7 @@ using System.Collections.Concurrent;
 using System.Diagnostics;
 using System.Runtime.Caching;
 using System.Security.Cryptography.X509Certificates;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Global.Security;
 using OblaTec.BW2Browser.Infos;

@@ -8,7 +8,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 
 namespace Nortavex.Business.CRM.Activity
 {

@@ -6,7 +6,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.LaunchMode.Common;
 using Nortavex.Settings;

@@ -6,7 +6,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global.Extensions;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.CRM.Cases;
 using Nortavex.ObjectModel;
 using OblaTec.BW2Browser.Tools;

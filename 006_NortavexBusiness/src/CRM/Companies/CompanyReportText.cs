@@ -7,7 +7,7 @@ using Nortavex.Controls.WinForms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.CRM.EmailJobs;
 using Nortavex.CPortalIntegration;
 using HTMLControls;

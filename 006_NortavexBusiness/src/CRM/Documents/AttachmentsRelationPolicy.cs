@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using OblaTec.BW2Browser;
-using Nortavex.Business.Constants.Activities.Objects;
+using static Nortavex.Business.Constants.Activities.Objects;
 using Nortavex.Business.Constants.Activities.Objects.PredefinedIDs;
 using Nortavex.ObjectModel;
 

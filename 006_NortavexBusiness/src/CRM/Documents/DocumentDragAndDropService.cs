@@ -5,7 +5,7 @@ namespace Nortavex.Business.CRM.Documents
     using System.Linq;
     using OblaTec.BW2Browser.BusinessObjects;
     using OblaTec.BW2Browser.Controls;
-    using OblaTec.BW2Browser.Controls.TreeGrid;
+    using static OblaTec.BW2Browser.Controls.TreeGrid;
     using OblaTec.BW2Browser.Forms;
     using Nortavex.ObjectModel;
     using Nortavex.Business.DocumentManagement;

@@ -12,7 +12,7 @@ namespace Nortavex.Business.CRM.Documents
     using OblaTec.BW2Browser.Database;
     using OblaTec.BW2Browser.Infos;
     using OblaTec.BusinessSuite.Documents;
-    using Nortavex.Business.Constants;
+    using static Nortavex.Business.Constants;
     using Nortavex.ObjectModel;
     using Nortavex.Diagnostics.Extensions;
     using Nortavex.Utils;

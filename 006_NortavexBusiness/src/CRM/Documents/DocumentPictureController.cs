@@ -3,7 +3,7 @@ using System.IO;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Controls;
 using Image = System.Drawing.Image;
 

@@ -1,12 +1,12 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.DockManagerControls;
-using OblaTec.BW2Browser.ImageCache;
+using static OblaTec.BW2Browser.ImageCache;
 using OblaTec.BW2Browser.Telephony;
 using OblaTec.BW2Global;
 using System;
-using Nortavex.Business.Constants.Activities;
-using Nortavex.Business.Constants.Common;
+using static Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Common;
 using Nortavex.Business.ERP.Services;
 using System.Collections.Generic;
 using System.Diagnostics;

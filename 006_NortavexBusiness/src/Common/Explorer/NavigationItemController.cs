@@ -12,7 +12,7 @@ namespace Nortavex.Business.Common.Explorer
     using Nortavex.Controls.References;
     using OblaTec.BW2Browser;
     using OblaTec.BW2Browser.BusinessObjects;
-    using OblaTec.BW2Browser.ImageCache;
+    using static OblaTec.BW2Browser.ImageCache;
     using OblaTec.BW2Browser.Infos;
     using OblaTec.BusinessSuite;
     using Nortavex.ObjectModel;

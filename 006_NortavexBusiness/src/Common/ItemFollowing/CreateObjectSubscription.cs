@@ -1,4 +1,4 @@
-using OblaTec.BW2Browser.BusinessObjects.BusinessItem;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
 using OblaTec.BW2Global;

@@ -1,13 +1,13 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using System.Collections.Generic;
-using Nortavex.Business.Constants.Accounts.Objects;
-using Nortavex.Business.Constants.Activities.Objects;
-using Nortavex.Business.Constants.CustomerServices.Objects;
-using Nortavex.Business.Constants.Projects.Objects;
-using Nortavex.Business.Constants.Purchase.Objects;
-using Nortavex.Business.Constants.Sales.Groups;
-using Nortavex.Business.Constants.Sales.Objects;
+using static Nortavex.Business.Constants.Accounts.Objects;
+using static Nortavex.Business.Constants.Activities.Objects;
+using static Nortavex.Business.Constants.CustomerServices.Objects;
+using static Nortavex.Business.Constants.Projects.Objects;
+using static Nortavex.Business.Constants.Purchase.Objects;
+using static Nortavex.Business.Constants.Sales.Groups;
+using static Nortavex.Business.Constants.Sales.Objects;
 using Nortavex.Business.Service.ItemFollowing.Builders;
 
 namespace Nortavex.Business.Common.ItemFollowing

@@ -9,7 +9,7 @@ using OblaTec.BW2Browser.BusinessObjects.AampBusinessItem;
 using OblaTec.BW2Browser.BusinessObjects.Constants;
 using OblaTec.BW2Browser.BusinessObjects.Constants.BusinessItemTypeConstants;
 using OblaTec.BW2Browser.BusinessObjects.DataPreference;
-using OblaTec.BW2Browser.Cache;
+using static OblaTec.BW2Browser.Cache;
 using OblaTec.BW2Browser.Constants;
 using OblaTec.BW2Browser.Constants.LanguageCodes;
 using OblaTec.BW2Browser.Controls;
@@ -39,8 +39,8 @@ using PROM.Helpers.BW2;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.ItemFollowing;
 using Nortavex.Business.CRM.ItemFollowing.Templates.Base;
-using Nortavex.Business.Constants.Common.Groups;
-using Nortavex.Business.Constants.Common.Objects;
+using static Nortavex.Business.Constants.Common.Groups;
+using static Nortavex.Business.Constants.Common.Objects;
 
 namespace Nortavex.Business.Common.ItemFollowing
 {

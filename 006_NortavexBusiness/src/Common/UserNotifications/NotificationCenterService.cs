@@ -10,7 +10,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;
 using Constants = Nortavex.Business.Constants;

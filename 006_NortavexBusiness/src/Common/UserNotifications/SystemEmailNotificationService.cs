@@ -1,7 +1,7 @@
 using System;
 using System.Diagnostics;
 using Nortavex.Business.Common.MessageTemplates;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.CRM.Activity;
 using Nortavex.Business.EInvoice;
 using Nortavex.Business.EmailDocuments;

@@ -5,7 +5,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common.MessageTemplates;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Controls;
 using Nortavex.Database;
 using Nortavex.ObjectModel;

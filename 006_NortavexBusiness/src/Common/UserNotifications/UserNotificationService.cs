@@ -5,8 +5,8 @@ using System;
 using System.Diagnostics;
 using System.Linq;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Common;
-using Nortavex.Business.Constants.Organization.Objects;
+using static Nortavex.Business.Constants.Common;
+using static Nortavex.Business.Constants.Organization.Objects;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
 

@@ -6,7 +6,7 @@ using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Financials.Budgets;
-using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using Nortavex.Business.ERP.SalesTargets.Aggregation;
 using Nortavex.Utils;
 using Constants = Nortavex.Constants;

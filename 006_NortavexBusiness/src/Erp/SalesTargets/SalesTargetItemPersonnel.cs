@@ -5,7 +5,7 @@ using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Financials.Budgets;
-using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using Nortavex.Utils;
 using Constants = Nortavex.Constants;
 

@@ -3,7 +3,7 @@ using System.Diagnostics;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
-using Nortavex.Business.Constants.CustomerServices.Objects;
+using static Nortavex.Business.Constants.CustomerServices.Objects;
 using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Business.ERP.Services

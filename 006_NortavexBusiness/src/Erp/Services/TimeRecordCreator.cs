@@ -2,7 +2,7 @@ using System;
 using OblaTec.BW2Browser;
 using Nortavex.Business.Erp.Services;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.CustomerServices.Objects;
+using static Nortavex.Business.Constants.CustomerServices.Objects;
 
 namespace Nortavex.Business.ERP.Services
 {

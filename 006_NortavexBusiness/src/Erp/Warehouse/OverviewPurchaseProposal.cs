@@ -6,7 +6,7 @@ using OblaTec.BW2Browser.Database;
 using System;
 using System.Windows.Forms;
 using System.Data;
-using OblaTec.BW2Browser.Controls.TreeGrid;
+using static OblaTec.BW2Browser.Controls.TreeGrid;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Shared;
 using OblaTec.BW2Browser.Reporting;

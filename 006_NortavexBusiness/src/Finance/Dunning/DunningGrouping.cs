@@ -1,8 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Nortavex.Business.Constants.Sales;
-using Nortavex.Business.Constants.Sales.Objects;
+using static Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales.Objects;
 
 namespace Nortavex.Business.Finance.Dunning
 {

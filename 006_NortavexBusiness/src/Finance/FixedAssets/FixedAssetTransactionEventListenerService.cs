@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.Service;
 
 namespace Nortavex.Business.Finance.FixedAssets

@@ -1,7 +1,7 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants.CustomerServices.Objects;
+using static Nortavex.Business.Constants.CustomerServices.Objects;
 
 namespace Nortavex.Business.Finance.FixedAssets
 {

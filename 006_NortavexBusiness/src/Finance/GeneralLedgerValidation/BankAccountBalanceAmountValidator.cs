@@ -3,7 +3,7 @@ using OblaTec.BusinessSuite;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 using Nortavex.Business.Finance.GeneralLedger;
 using Nortavex.Diagnostics.Extensions;
 

@@ -10,7 +10,7 @@ using Nortavex;
 using Nortavex.Business.Finance.GeneralLedger;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business;
-using Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance;
 using System.Linq;
 using Control = OblaTec.BW2Browser.Forms.Control;
 

@@ -5,7 +5,7 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
 using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 using Nortavex.Common;
 
 namespace Nortavex.Business.Finance.GeneralLedgerValidation

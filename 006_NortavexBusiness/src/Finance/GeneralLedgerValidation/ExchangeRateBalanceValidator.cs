@@ -10,7 +10,7 @@ using OblaTec.BW2Global;
 using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 using Nortavex.Business.Finance.GeneralLedger;
 using Nortavex.Common;
 

@@ -7,7 +7,7 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance;
 using Nortavex.Business.Finance.GeneralLedger;
 using static Nortavex.Business.Constants.Finance.Dimensions;
 

@@ -4,7 +4,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance;
 using Nortavex.Business.Finance.GeneralLedger;
 using System;
 using System.Collections.Generic;

@@ -10,7 +10,7 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using OblaTec.BusinessSuite;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Organization.Objects;
+using static Nortavex.Business.Constants.Organization.Objects;
 
 namespace Nortavex.Business.Finance.GeneralLedgerValidation
 {

@@ -6,8 +6,8 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Finance;
-using Nortavex.Business.Constants.Finance.Dimensions;
+using static Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance.Dimensions;
 using Nortavex.Business.Finance.GeneralLedger;
 
 namespace Nortavex.Business.Finance.GeneralLedgerValidation

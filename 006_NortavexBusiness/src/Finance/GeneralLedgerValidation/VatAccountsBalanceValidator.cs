@@ -1,6 +1,6 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance;
 
 namespace Nortavex.Business.Finance.GeneralLedgerValidation
 {

@@ -1,7 +1,7 @@
 using System;
 using OblaTec.BW2Browser;
 using Microsoft.VisualBasic;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Business.Finance.GeneralLedgerValidation.Validation;

@@ -4,7 +4,7 @@ using System.Diagnostics;
 using System.Linq;
 using System.Text;
 using OblaTec.BW2Browser;
-using Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance;
 using Nortavex.Business.Finance.Messages;
 using Nortavex.Utils;
 using Nortavex.Business.Common;

@@ -1,6 +1,6 @@
 using BW2Client.Managers;
 using OblaTec.BW2Browser;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.Extensions;
 using Nortavex.Business.Finance.CashManagement;
 using Nortavex.BW2Client.Extensions;

@@ -5,7 +5,7 @@ using System.Globalization;
 using System.Linq;
 
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;

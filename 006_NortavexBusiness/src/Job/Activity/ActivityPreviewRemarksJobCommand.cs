@@ -5,7 +5,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
 

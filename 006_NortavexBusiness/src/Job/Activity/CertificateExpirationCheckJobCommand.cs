@@ -9,7 +9,7 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using OblaTec.BW2Browser.Database;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Connectivity;
+using static Nortavex.Business.Constants.Connectivity;
 using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Business.Job.Activity

@@ -6,8 +6,8 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.JobEngine;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants.Activities;
-using Nortavex.Business.Constants.Connectivity;
+using static Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Connectivity;
 using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Business.Job.Connectivity

@@ -5,7 +5,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.Business.Common;
-using Nortavex.Business.Constants.CustomerServices;
+using static Nortavex.Business.Constants.CustomerServices;
 using Nortavex.Business.CustomerServices.Scheduling;
 using Nortavex.Diagnostics;
 

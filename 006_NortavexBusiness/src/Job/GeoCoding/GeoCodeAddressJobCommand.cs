@@ -2,7 +2,7 @@ using System;
 using System.Diagnostics;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
-using Nortavex.Business.Constants.Accounts;
+using static Nortavex.Business.Constants.Accounts;
 using Nortavex.Business.Location;
 using Nortavex.Diagnostics;
 

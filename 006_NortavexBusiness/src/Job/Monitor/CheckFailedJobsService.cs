@@ -1,6 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
-using Nortavex.Business.Constants.Jobs.Dimensions;
+using static Nortavex.Business.Constants.Jobs.Dimensions;
 using OblaTec.BW2Browser;
 
 namespace Nortavex.Business.Job.Monitor

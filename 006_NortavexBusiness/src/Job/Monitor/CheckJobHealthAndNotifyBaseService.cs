@@ -6,7 +6,7 @@ using OblaTec.BW2Browser.JobEngine;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.ObjectModel;
-using Nortavex.Business.Constants.Common.Dimensions;
+using static Nortavex.Business.Constants.Common.Dimensions;
 
 namespace Nortavex.Business.Job.Monitor
 {

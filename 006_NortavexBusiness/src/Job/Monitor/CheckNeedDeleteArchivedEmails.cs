@@ -1,7 +1,7 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.JobEngine;
-using Nortavex.Business.Constants.Common.Dimensions;
-using Nortavex.Business.Constants.Jobs.Objects;
+using static Nortavex.Business.Constants.Common.Dimensions;
+using static Nortavex.Business.Constants.Jobs.Objects;
 using System;
 
 namespace Nortavex.Business.Job.Monitor

@@ -9,7 +9,7 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Job.Monitor

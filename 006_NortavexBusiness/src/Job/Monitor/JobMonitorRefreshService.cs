@@ -4,7 +4,7 @@ using System.Diagnostics;
 using System.Threading;
 using System.Threading.Tasks;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Business.Job.Monitor

@@ -5,7 +5,7 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
-using Nortavex.Business.Constants.Sales.Objects;
+using static Nortavex.Business.Constants.Sales.Objects;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Diagnostics.Extensions;
 using BaseConstants = Nortavex.Business;

@@ -6,7 +6,7 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Application;
+using static OblaTec.BW2Browser.Application;
 
 using Nortavex.Controls.ListOfItems.Grid;
 using Nortavex.Controls.Preview.Activity;

@@ -8,7 +8,7 @@ using OblaTec.BW2Browser.Controls.ActivitiesGrid.Models;
 using OblaTec.BW2Browser.Controls.Calendar;
 using OblaTec.BW2Browser.Controls.CapacityControl;
 using OblaTec.BW2Browser.Controls.DataGrid;
-using OblaTec.BW2Browser.Controls.Gantt;
+using static OblaTec.BW2Browser.Controls.Gantt;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;

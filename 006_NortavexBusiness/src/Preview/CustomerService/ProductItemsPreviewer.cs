@@ -6,7 +6,7 @@ using OblaTec.BusinessSuite.Cases;
 using OblaTec.BusinessSuite.Project;
 using OblaTec.BusinessSuite.Sales;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BusinessObjects.BusinessItem;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 using Nortavex.Controls.Preview.Activity;
 using Nortavex.Controls.Project;
 using Nortavex.ObjectModel;

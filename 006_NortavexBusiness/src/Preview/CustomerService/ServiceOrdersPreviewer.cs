@@ -2,7 +2,7 @@ using System.Linq;
 using System.Collections.Generic;
 using System.Windows.Forms;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BusinessObjects.BusinessItem;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.BW2Client.Utilities;
 using Nortavex.Controls.ListOfItems.Grid;

@@ -9,7 +9,7 @@ using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Utils;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BusinessObjects.BusinessItem;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 using OblaTec.BW2Browser.ItemClasses;
 using OblaTec.BusinessSuite.Financials.FinancialStatements;
 

@@ -15,7 +15,7 @@ using OblaTec.GUIRemote.Types;
 using Microsoft.VisualBasic;
 using Nortavex;
 using Nortavex.Business;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Sales.Contracts

@@ -4,7 +4,7 @@ using System.Collections.Generic;
 using OblaTec.BW2Browser;
 using Nortavex.ObjectModel;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Jobs.Objects;
+using static Nortavex.Business.Constants.Jobs.Objects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.JobEngine;
 

@@ -8,8 +8,8 @@ using static OblaTec.BW2Browser.Portal;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Sales.Documents;
 using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
-using Nortavex.Business.Constants;
-using Nortavex.Business.Constants.Sales.Objects;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.Sales.Objects;
 using SalesPurchaseBase = OblaTec.BusinessSuite.SalesPurchaseBase;
 
 namespace Nortavex.Business.Sales.Contracts

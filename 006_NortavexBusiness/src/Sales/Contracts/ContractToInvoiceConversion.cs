@@ -10,8 +10,8 @@ using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
 using OblaTec.BusinessSuite.SalesPurchaseBase.Documents.Conversion;
 using OblaTec.BW2Browser.Database;
 using static OblaTec.BW2Browser.Portal;
-using Nortavex.Business.Constants;
-using Nortavex.Business.Constants.Sales.Dimensions;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.Sales.Dimensions;
 using DocumentBase = OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase;
 
 namespace Nortavex.Business.Sales.Contracts

@@ -2,7 +2,7 @@ using System;
 
 using OblaTec.BusinessSuite.Sales.Documents;
 using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using DocumentBase = OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase;
 
 namespace Nortavex.Business.Sales.Contracts

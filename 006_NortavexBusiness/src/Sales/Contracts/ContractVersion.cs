@@ -9,9 +9,9 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
-using Nortavex.Business.Constants.Sales.Dimensions;
-using Nortavex.Business.Constants.Sales.Objects;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.Sales.Dimensions;
+using static Nortavex.Business.Constants.Sales.Objects;
 using Nortavex.Data.ContractVersion;
 
 namespace Nortavex.Business.Sales.Contracts

@@ -7,7 +7,7 @@ using OblaTec.BW2Browser.Database;
 using System;
 using System.Collections.Generic;
 using Nortavex.Business;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Sales.Contracts

@@ -5,7 +5,7 @@ using OblaTec.BusinessSuite.Sales.Documents;
 using OblaTec.BusinessSuite.Sales.Documents.Items;
 using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
 using OblaTec.GUIRemote.Types;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using DocumentBase = OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase;
 
 namespace Nortavex.Business.Sales.Contracts

@@ -12,7 +12,7 @@ using Nortavex.Business.CRM.Documents;
 using Nortavex.Business.Common;
 using Nortavex.Business.Common.HtmlTemplates;
 using Nortavex.Business.Common.ItemEmails;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Connectivity.eBilling.Interfaces;
 using Nortavex.DigitalSignature;
 using Nortavex.Diagnostics.Extensions;

@@ -7,7 +7,7 @@ using Nortavex.ObjectModel;
 using OblaTec.BW2Browser;
 using System.Globalization;
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Utils;
 
 namespace Nortavex.Business.Sales.ItemEmails

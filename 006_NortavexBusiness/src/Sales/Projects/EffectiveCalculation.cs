@@ -8,10 +8,10 @@ using OblaTec.BusinessSuite.Products;
 using OblaTec.BW2Browser.UI;
 using Nortavex.DocumetTemplating;
 using Nortavex.DatabaseQuery;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.Scripting;
 using Nortavex.BusinessObject;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales;
 
 namespace Nortavex.Business.Sales.Projects
 {

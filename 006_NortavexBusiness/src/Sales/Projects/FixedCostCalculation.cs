@@ -9,12 +9,12 @@ using OblaTec.BW2Browser.UI;
 using System;
 using Nortavex.DocumetTemplating;
 using Nortavex.DatabaseQuery;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using OblaTec.BW2Browser.Infos;
 using Nortavex.Business.Scripting;
 using Nortavex.BusinessObject;
 using Nortavex.Business;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales;
 
 namespace Nortavex.Business.Sales.Projects
 {

@@ -8,11 +8,11 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using Nortavex.Business;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 using System.Data;
 using OblaTec.BusinessSuite.Sales.Documents;
 using Microsoft.VisualBasic;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales;
 using OblaTec.BW2Browser.Infos;
 
 namespace Nortavex.Business.Sales.Projects

@@ -5,10 +5,10 @@ using OblaTec.BW2Browser.Tools;
 using System;
 using System.Collections.Generic;
 using Nortavex.Business;
-using Nortavex.Business.Constants.Projects.Objects;
+using static Nortavex.Business.Constants.Projects.Objects;
 using OblaTec.BusinessSuite.Sales.Documents;
 using Microsoft.VisualBasic;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales;
 
 namespace Nortavex.Business.Sales.Projects
 {

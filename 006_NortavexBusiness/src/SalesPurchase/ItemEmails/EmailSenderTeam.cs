@@ -2,7 +2,7 @@ using System;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
-using Nortavex.Business.Constants.Organization;
+using static Nortavex.Business.Constants.Organization;
 
 namespace Nortavex.Business.SalesPurchase.ItemEmails
 {

@@ -1,6 +1,6 @@
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BusinessSuite;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales;
 using Nortavex.Utils;
 
 namespace Nortavex.Business.SalesPurchase.Settings

@@ -9,7 +9,7 @@ using Nortavex.ObjectModel;
 using static OblaTec.BW2Global.BW2GlobalModule;
 using System.Diagnostics;
 using Nortavex.Diagnostics.Extensions;
-using Nortavex.Business.Constants.Activities.Objects;
+using static Nortavex.Business.Constants.Activities.Objects;
 using Nortavex.Business.Constants.ItemObjects;
 using AppointmentObject = Nortavex.Business.Constants.Activities.Objects.Appointment;
 

@@ -2,7 +2,7 @@ using System.Collections.Generic;
 using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Controls.TagInputControl;
+using static OblaTec.BW2Browser.Controls.TagInputControl;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;
 

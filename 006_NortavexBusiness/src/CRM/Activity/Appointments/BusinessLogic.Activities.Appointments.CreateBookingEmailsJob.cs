@@ -9,7 +9,7 @@ using Newtonsoft.Json;
 
 using System;
 
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 using Nortavex.Business.CRM.Activity.Appointments.Booking;
 using Nortavex.Controls.Appointments;
 

@@ -10,7 +10,7 @@ using Newtonsoft.Json;
 
 using System;
 
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 using Nortavex.Business.CRM.Activity.Appointments.AttendeeEvents;
 using Nortavex.Controls.Appointments;
 

@@ -5,7 +5,7 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 
 namespace Nortavex.Business.CRM.Activity.Appointments
 {

@@ -1,7 +1,7 @@
 using System.Diagnostics;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
 

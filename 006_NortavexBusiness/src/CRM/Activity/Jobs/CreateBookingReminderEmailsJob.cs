@@ -5,7 +5,7 @@ using System.Linq;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.CRM.Activity.Appointments;
 using Nortavex.Business.CRM.Activity.Appointments.Booking;
 using Nortavex.Diagnostics.Extensions;

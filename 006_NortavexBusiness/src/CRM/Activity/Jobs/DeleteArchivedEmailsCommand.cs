@@ -11,7 +11,7 @@ using System.Linq;
 using System.Text;
 using Nortavex;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
 

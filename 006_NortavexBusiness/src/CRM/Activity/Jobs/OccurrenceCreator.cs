@@ -4,7 +4,7 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
 

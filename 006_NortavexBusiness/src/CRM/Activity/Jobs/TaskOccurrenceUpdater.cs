@@ -1,5 +1,5 @@
 using System.Diagnostics;
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
 using BW2Browser = OblaTec.BW2Browser;

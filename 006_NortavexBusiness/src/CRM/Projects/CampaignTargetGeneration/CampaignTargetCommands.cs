@@ -3,7 +3,7 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 using Nortavex.Business.CRM.Projects.Campaigns;
 using Nortavex.ObjectModel;
 

@@ -6,7 +6,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using Nortavex.Business.CRM.Projects.Campaigns;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 
 namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
 {

@@ -9,7 +9,7 @@ using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.ObjectModel;
 using Nortavex.Business.CRM.Projects.Campaigns;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 
 
 namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration

@@ -10,7 +10,7 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Controls;
 using Nortavex.Controls.Dashboard;
 using Nortavex.Controls.Dashboard.DataSource;

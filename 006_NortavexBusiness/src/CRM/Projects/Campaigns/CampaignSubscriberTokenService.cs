@@ -2,7 +2,7 @@ using System;
 
 using OblaTec.BW2Browser;
 
-using Nortavex.Business.Constants.VNextIntegration;
+using static Nortavex.Business.Constants.VNextIntegration;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;
 

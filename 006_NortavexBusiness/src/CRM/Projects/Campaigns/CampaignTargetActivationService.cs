@@ -6,7 +6,7 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
 
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Projects.Objects;
+using static Nortavex.Business.Constants.Projects.Objects;
 
 using static OblaTec.BW2Global.BW2GlobalModule;
 

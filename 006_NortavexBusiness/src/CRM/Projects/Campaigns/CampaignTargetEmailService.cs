@@ -5,9 +5,9 @@ using Nortavex.Business.CRM.Activity;
 using Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetEvents;
 using Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetMessages;
 using Nortavex.Business.Common;
-using Nortavex.Business.Constants;
-using Nortavex.Business.Constants.Projects;
-using Nortavex.Business.Constants.VNextIntegration;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.VNextIntegration;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;
 

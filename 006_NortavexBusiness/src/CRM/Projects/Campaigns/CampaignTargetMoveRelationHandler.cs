@@ -6,8 +6,8 @@ using OblaTec.BW2Browser.Database;
 
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;
-using Nortavex.Business.Constants.Accounts.Objects;
-using Nortavex.Business.Constants.Projects.Objects;
+using static Nortavex.Business.Constants.Accounts.Objects;
+using static Nortavex.Business.Constants.Projects.Objects;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.CRM.Projects.Campaigns

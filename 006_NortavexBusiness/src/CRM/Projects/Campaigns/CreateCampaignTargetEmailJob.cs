@@ -4,8 +4,8 @@ using Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetEvents;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.JobEngine;
-using Nortavex.Business.Constants.Projects;
-using Nortavex.Business.Constants.VNextIntegration;
+using static Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.VNextIntegration;
 using Newtonsoft.Json;
 
 namespace Nortavex.Business.CRM.Projects.Campaigns

@@ -2,7 +2,7 @@ using System;
 using System.Diagnostics;
 using System.Linq;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.Diagnostics.Extensions;

@@ -1,6 +1,6 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 using Nortavex.Business.Finance.Processing.Commands;
 
 namespace Nortavex.Business.Finance.Processing.CommandHandlers

@@ -9,7 +9,7 @@ using Nortavex.Business.Finance.Processing.Structures;
 using Nortavex.Business;
 using Nortavex.Business.Finance;
 using Nortavex.Business.Finance.Processing;
-using Nortavex.Business.Constants.Purchase;
+using static Nortavex.Business.Constants.Purchase;
 
 namespace Nortavex.Business.Finance.Processing.CommandHandlers
 {

@@ -1,7 +1,7 @@
 using System;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Purchase;
+using static Nortavex.Business.Constants.Purchase;
 using Nortavex.Business.Finance.PaymentOrders;
 using Nortavex.Business.Finance.Processing.Commands;
 

@@ -1,6 +1,6 @@
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Business.Finance.Processing.Commands;
-using Nortavex.Business.Constants.Purchase;
+using static Nortavex.Business.Constants.Purchase;
 
 namespace Nortavex.Business.Finance.Processing.CommandHandlers
 {

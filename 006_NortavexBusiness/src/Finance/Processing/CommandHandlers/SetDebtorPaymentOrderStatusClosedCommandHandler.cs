@@ -1,6 +1,6 @@
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Business.Finance.Processing.Commands;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales;
 
 namespace Nortavex.Business.Finance.Processing.CommandHandlers
 {

@@ -4,7 +4,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Finance.Processing.Commands;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 
 namespace Nortavex.Business.Finance.Processing.CommandHandlers
 {

@@ -2,8 +2,8 @@ using System;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Business.Finance.Processing.CommandHandlers;
-using Nortavex.Business.Constants.Purchase.Objects;
-using Nortavex.Business.Constants.Purchase.Dimensions;
+using static Nortavex.Business.Constants.Purchase.Objects;
+using static Nortavex.Business.Constants.Purchase.Dimensions;
 
 namespace Nortavex.Business.Finance.Processing.Commands
 {

@@ -1,9 +1,9 @@
 using System;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.Sales.Dimensions;
+using static Nortavex.Business.Constants.Sales.Dimensions;
 using Nortavex.Business.Finance.Processing.CommandHandlers;
-using Nortavex.Business.Constants.Sales.Objects;
+using static Nortavex.Business.Constants.Sales.Objects;
 
 namespace Nortavex.Business.Finance.Processing.Commands
 {

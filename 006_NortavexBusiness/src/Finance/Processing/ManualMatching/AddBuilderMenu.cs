@@ -1,6 +1,6 @@
 using System;
 using OblaTec.BW2Browser;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 
 namespace Nortavex.Business.Finance.Processing.ManualMatching
 {

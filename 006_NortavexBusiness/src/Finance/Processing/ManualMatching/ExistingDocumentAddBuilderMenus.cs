@@ -1,11 +1,11 @@
 using System.Collections.Generic;
 using OblaTec.BW2Browser;
 using Nortavex.ObjectModel;
-using Nortavex.Business.Constants.Purchase;
+using static Nortavex.Business.Constants.Purchase;
 using Nortavex.Business.Finance.CashManagement;
 using Nortavex.Business.Finance.Processing.Builders;
 using Nortavex.Business.Finance.Processing.Structures;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales;
 
 namespace Nortavex.Business.Finance.Processing.ManualMatching
 {

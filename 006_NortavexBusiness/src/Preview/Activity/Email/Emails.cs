@@ -10,7 +10,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.BusinessObjects.Wrapper;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Controls.TreeGrid;
+using static OblaTec.BW2Browser.Controls.TreeGrid;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Security;

@@ -16,7 +16,7 @@ using Csla;
 using Nortavex.Business.Preview.Activity.TelephonyHistory;
 using Nortavex.Previews.Parameters;
 using Constants = Nortavex.Business.Common.Constants;
-using OblaTec.BW2Browser.BusinessObjects.ObjectActions;
+using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using Nortavex.Previews.Previewer;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.ObjectModel.Globalization;

@@ -5,7 +5,7 @@ using System.Linq;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.ObjectActions;
+using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Forms;

@@ -5,7 +5,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Products;
+using static Nortavex.Business.Constants.Products;
 
 namespace Nortavex.Business.Products.PriceCalculator.Sales
 {

@@ -1,6 +1,6 @@
 using System.Linq;
 using OblaTec.BW2Browser;
-using Nortavex.Business.Constants.VNextIntegration;
+using static Nortavex.Business.Constants.VNextIntegration;
 using Nortavex.BW2Client.Extensions;
 
 namespace Nortavex.Business.CRM.Activity.Appointments.Booking

@@ -3,7 +3,7 @@ using System.Globalization;
 using OblaTec.BW2Browser;
 using Nortavex.Business.Common;
 using Nortavex.Business.Common.HtmlTemplates;
-using Nortavex.Business.Constants.VNextIntegration;
+using static Nortavex.Business.Constants.VNextIntegration;
 using Nortavex.Business.CRM.Activity.Appointments.MeetingMessages;
 using Nortavex.Utils;
 

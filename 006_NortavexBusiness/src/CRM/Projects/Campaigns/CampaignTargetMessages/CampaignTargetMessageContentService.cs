@@ -8,8 +8,8 @@ using OblaTec.BW2Browser.Messaging;
 using Nortavex.Business;
 using Nortavex.Business.Common;
 using Nortavex.Business.Common.HtmlTemplates;
-using Nortavex.Business.Constants.Common.Objects;
-using Nortavex.Business.Constants.Common.Registry;
+using static Nortavex.Business.Constants.Common.Objects;
+using static Nortavex.Business.Constants.Common.Registry;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.ObjectModel;
 

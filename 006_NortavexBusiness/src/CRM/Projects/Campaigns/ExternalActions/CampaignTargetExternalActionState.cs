@@ -3,7 +3,7 @@ using System.Collections;
 using System.Text;
 using System.Web;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 
 namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 {

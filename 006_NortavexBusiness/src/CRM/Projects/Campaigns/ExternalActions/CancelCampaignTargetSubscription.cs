@@ -3,7 +3,7 @@ using System.Collections;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BusinessSuite;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 using Nortavex.Utils;
 
 namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions

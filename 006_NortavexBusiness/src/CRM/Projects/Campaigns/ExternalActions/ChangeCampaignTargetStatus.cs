@@ -5,7 +5,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BusinessSuite;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 
 namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 {

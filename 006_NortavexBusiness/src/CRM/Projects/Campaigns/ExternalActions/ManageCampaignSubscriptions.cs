@@ -5,7 +5,7 @@ using System.Web;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BusinessSuite;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions

@@ -9,7 +9,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.Common.Explorer.Widgets;
 using Nortavex.Common.ExceptionManager;
 using Nortavex.Controls.Explorer;

@@ -10,7 +10,7 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Config;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Controls.CompanySite;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;

@@ -1,6 +1,6 @@
 using OblaTec.BW2Browser;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Controls.CompanySite;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews;

@@ -1,7 +1,7 @@
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.CustomerServices;
+using static Nortavex.Business.Constants.CustomerServices;
 using Nortavex.Controls.Explorer.DesktopItemViews.Organizer;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls.Explorer;

@@ -7,7 +7,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.Opportunity;
 using Nortavex.Business.Constants.CRM;
-using Nortavex.Business.Constants.CustomerServices;
+using static Nortavex.Business.Constants.CustomerServices;
 using Nortavex.Controls.CalendarControl;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews;

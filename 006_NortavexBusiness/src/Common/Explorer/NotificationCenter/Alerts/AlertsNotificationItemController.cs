@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
 using Nortavex.Controls.Explorer.NotificationCenter;

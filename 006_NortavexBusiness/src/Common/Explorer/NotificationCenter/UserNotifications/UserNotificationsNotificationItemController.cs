@@ -4,7 +4,7 @@ using OblaTec.BW2Browser.Tools;
 using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
-using Nortavex.Business.Constants.Common;
+using static Nortavex.Business.Constants.Common;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls.Explorer.NotificationCenter;
 using Nortavex.Controls.Explorer.NotificationCenter.UserNotifications;
