@@ -42,7 +42,7 @@ namespace Nortavex.Business.Common
 
         public virtual bool CanCloseDueToEnabledAttendanceService(BW2Browser.IInteractive interactive)
         {
-            if (AttendanceService.GetEmployeeAttendanceTimeState() == EmployeeAttendanceTimeState.Attendance)
+            if (AttendanceService.GetEmployeeAttendanceTimeState() == EmployeeAttendanceTimeState.AttendanceTimerRunning)
             {
                 var askInformationInfo = new BW2Browser.AskInformationInfo<BW2Browser.YesNoResult>()
                 {

@@ -52,11 +52,11 @@ namespace Nortavex.Business.Licensing
         {
             if ("on site".Equals(contractType, StringComparison.InvariantCultureIgnoreCase))
             {
-                return LicenseContractType.OnPremises;
+                return LicenseContractType.OnSite;
             }
             if ("saas".Equals(contractType, StringComparison.InvariantCultureIgnoreCase))
             {
-                return LicenseContractType.Saas;
+                return LicenseContractType.SaaS;
             }
             throw new ArgumentException("[" + contractType + "] is not valid value for LicenseContractType");
         }

@@ -69,7 +69,7 @@ namespace Nortavex.Business.Activities.Generation
         private bool IsSubscriptionActive(CampaignTargetData campaignTargetData)
         {
             return campaignTargetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.Undefined ||
-                   campaignTargetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.Confirmed;
+                   campaignTargetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.SubscriptionConfirmed;
         }
 
         /// <summary>

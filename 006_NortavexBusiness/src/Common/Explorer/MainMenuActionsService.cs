@@ -79,7 +79,7 @@ namespace Nortavex.Business.Common.Explorer
             // None means attendance tracking does not apply to this user, so no timer button is
             // added.
             var attendanceTimeState = AttendanceService.GetEmployeeAttendanceTimeState();
-            if (attendanceTimeState != EmployeeAttendanceTimeState.None)
+            if (attendanceTimeState != EmployeeAttendanceTimeState.Disabled)
             {
                 // The attendance button is put before Search so it comes first in the menu; the
                 // list is rebuilt because Prepend returns a new sequence.
@@ -92,7 +92,7 @@ namespace Nortavex.Business.Common.Explorer
                 
                 // A paused timer keeps the button but dims the explorer info area; a running timer
                 // leaves opacity untouched.
-                if(attendanceTimeState == EmployeeAttendanceTimeState.Paused)
+                if(attendanceTimeState == EmployeeAttendanceTimeState.AttendanceTimerStopped)
                     explorerController.Info.ChangeOpacity(true);
             }
 
@@ -283,7 +283,7 @@ namespace Nortavex.Business.Common.Explorer
             // The state is read again on each click rather than taken from menu build time, so the
             // toggle follows changes made since the menu was created. Any state other than
             // Running, including Paused, starts the timer.
-            if(AttendanceService.GetEmployeeAttendanceTimeState() == EmployeeAttendanceTimeState.Running)
+            if(AttendanceService.GetEmployeeAttendanceTimeState() == EmployeeAttendanceTimeState.AttendanceTimerRunning)
             {
                 AttendanceService.StopAttendanceTime();
             }

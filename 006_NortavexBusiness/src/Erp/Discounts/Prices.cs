@@ -183,7 +183,7 @@ AND Discount_ID IN ({string.Join(", ", ids)})";
 
 			// Purchase prices have only price group 1. Any other percentages from the wizard are
 			// ignored.
-			decimal percent = updatePriceParameters.PriceUpdatePercents[PriceGroupNumber.Discount01];
+			decimal percent = updatePriceParameters.PriceUpdatePercents[PriceGroupNumber.GroupOne];
 			decimal discount01 = Properties["Discount_Discount01"].ValueAsDecimal;
 			Properties["Discount_Discount01"].Value =
 				currencyCalculator.RoundPurchaseAmount(
@@ -217,7 +217,7 @@ AND Discount_ID IN ({string.Join(", ", ids)})";
 			{
 				// While synchronised, only group 1 is changed. This assumes the other groups
 				// follow group 1.
-				decimal percent = updatePriceParameters.PriceUpdatePercents[PriceGroupNumber.Discount01];
+				decimal percent = updatePriceParameters.PriceUpdatePercents[PriceGroupNumber.GroupOne];
 				decimal discount01 = Properties["Discount_Discount01"].ValueAsDecimal;
 				Properties["Discount_Discount01"].Value =
 					currencyCalculator.RoundSalesAmount(

@@ -33,7 +33,7 @@ namespace Nortavex.Business.ERP.Services
         {
             var attendanceInfo = GetLastAttendanceInfo();
             // Returns null for both the disabled state and the no-timer state.
-            if (attendanceInfo.State != EmployeeAttendanceTimeState.AttendanceTimeRunning)
+            if (attendanceInfo.State != EmployeeAttendanceTimeState.AttendanceTimerRunning)
                 return null;
 
             return attendanceInfo.Start;
@@ -47,9 +47,9 @@ namespace Nortavex.Business.ERP.Services
         {
             var attendanceInfo = GetLastAttendanceInfo();
 
-            if (attendanceInfo.State != EmployeeAttendanceTimeState.AttendanceTimeRunning)
+            if (attendanceInfo.State != EmployeeAttendanceTimeState.AttendanceTimerRunning)
             {
-                if (attendanceInfo.State == EmployeeAttendanceTimeState.AttendanceServiceDisabled)
+                if (attendanceInfo.State == EmployeeAttendanceTimeState.Disabled)
                     throw new InvalidOperationException("Attendance sevice is disabled");
 
                 throw new InvalidOperationException("Attendance timer is not running");
@@ -89,9 +89,9 @@ namespace Nortavex.Business.ERP.Services
         {
             var attendanceInfo = GetLastAttendanceInfo();
 
-            if (attendanceInfo.State != EmployeeAttendanceTimeState.NoAttendanceTime)
+            if (attendanceInfo.State != EmployeeAttendanceTimeState.AttendanceTimerStopped)
             {
-                if (attendanceInfo.State == EmployeeAttendanceTimeState.AttendanceServiceDisabled)
+                if (attendanceInfo.State == EmployeeAttendanceTimeState.Disabled)
                     throw new InvalidOperationException("Attendance sevice is disabled");
 
                 throw new InvalidOperationException("Attendance timer is already running");
@@ -111,7 +111,7 @@ namespace Nortavex.Business.ERP.Services
         {
             // API users never use attendance timers.
             if (Portal.User.IsAPIUser)
-                return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.AttendanceServiceDisabled };
+                return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.Disabled };
 
             var staspOutput = Portal.GetTable(
                 $@"
@@ -124,22 +124,22 @@ WHERE Personnel_ID = {Portal.User.ID}");
             if (staspOutput.RowCount > 1)
             {
                 ts.Error1($"Attendance time servise in a wrong state: more than one running attendance times for user {Portal.User.ID}");
-                return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.AttendanceServiceDisabled };
+                return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.Disabled };
             }
 
             // Assumes the user has a personnel row and reads row 0 without checking for an empty
             // table.
             if (!staspOutput.GetValueAsBoolean(0, "Personnel_AttendanceServiceEnabled"))
-                return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.AttendanceServiceDisabled };
+                return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.Disabled };
 
             var attendanceId = staspOutput.GetValueAsInt64(0, "EmployeeAttendanceTime_ID");
             if (attendanceId == 0)
-                return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.NoAttendanceTime };
+                return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.AttendanceTimerStopped };
 
 
             return new LastAttendanceInfo()
             {
-                State = EmployeeAttendanceTimeState.AttendanceTimeRunning,
+                State = EmployeeAttendanceTimeState.AttendanceTimerRunning,
                 Id = attendanceId,
                 Start = staspOutput.GetValueAsDateTime(0, "EmployeeAttendanceTime_DateStart")
             };

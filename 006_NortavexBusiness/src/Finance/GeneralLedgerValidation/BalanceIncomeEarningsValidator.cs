@@ -63,7 +63,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult() 
                 {
                     Message = LocalizableMessageTranslator.Translate(GetSuccessMessage(balanceSheetSaldo)),
-                    Status = GeneralLedgerValidationStepStatus.Success
+                    Status = GeneralLedgerValidationStepStatus.Ok
                 };
             }
         }

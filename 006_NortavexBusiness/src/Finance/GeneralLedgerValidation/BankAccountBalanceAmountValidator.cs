@@ -41,7 +41,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = OblaTec.BW2Browser.LocalizableMessageTranslator.Translate(GetSuccessMessage()),
-                    Status = GeneralLedgerValidationStepStatus.Success,
+                    Status = GeneralLedgerValidationStepStatus.Ok,
                     ShowDetails = () => ShowDetails(validationData, parentBI)
                 };
             }
@@ -49,7 +49,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             return new GeneralLedgerValidationStepResult
             {
                 Message = OblaTec.BW2Browser.LocalizableMessageTranslator.Translate(GetErrorMessage()),
-                Status = GeneralLedgerValidationStepStatus.Failed,
+                Status = GeneralLedgerValidationStepStatus.Error,
                 ShowDetails = () => ShowDetails(validationData, parentBI)
             };
         }

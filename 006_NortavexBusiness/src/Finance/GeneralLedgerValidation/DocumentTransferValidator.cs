@@ -78,7 +78,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = LocalizableMessageTranslator.Translate(GetErrorMessage()),
-                    Status = GeneralLedgerValidationStepStatus.Warning,
+                    Status = GeneralLedgerValidationStepStatus.Error,
                     ShowDetails = () =>
                     {
                         var bi = parentBI.CreateItem(NotTransferredFinancialDocuments.Guid);
@@ -97,7 +97,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = LocalizableMessageTranslator.Translate(GetSuccessMessage()),
-                    Status = GeneralLedgerValidationStepStatus.Success
+                    Status = GeneralLedgerValidationStepStatus.Ok
                 };
             }
         }

@@ -62,7 +62,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                         Message =
                             LocalizableMessageTranslator
                                 .Translate(GetMissingExchangeRateMessage(currencyId)),
-                        Status = GeneralLedgerValidationStepStatus.Warning
+                        Status = GeneralLedgerValidationStepStatus.Error
                     };
                 }
 
@@ -102,7 +102,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = LocalizableMessageTranslator.Translate(GetErrorMessage(erroredCurrencies)),
-                    Status = GeneralLedgerValidationStepStatus.Warning,
+                    Status = GeneralLedgerValidationStepStatus.Error,
                     ShowDetails = () => ShowDetails(detailTB, parentBI)
                 };
             }
@@ -110,7 +110,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             return new GeneralLedgerValidationStepResult
             {
                 Message = LocalizableMessageTranslator.Translate(GetSuccessMessage()),
-                Status = GeneralLedgerValidationStepStatus.Success
+                Status = GeneralLedgerValidationStepStatus.Ok
             };
         }
 

@@ -52,7 +52,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             return new GeneralLedgerValidationStepResult()
             {
                 Message = LocalizableMessageTranslator.Translate(GetSuccessMessage()),
-                Status = GeneralLedgerValidationStepStatus.Success
+                Status = GeneralLedgerValidationStepStatus.Ok
             };
         }
 

@@ -38,7 +38,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = LocalizableMessageTranslator.Translate(GetErrorMessage()),
-                    Status = GeneralLedgerValidationStepStatus.Failed,
+                    Status = GeneralLedgerValidationStepStatus.Error,
                     ShowDetails = () =>
                     {
                         var item = parentBI.CreateTypedItem<ValidationResultGridView>(Nortavex.Business.Constants.Finance.Objects.SystemAccountWithNotEmptyBalance.Guid, false);

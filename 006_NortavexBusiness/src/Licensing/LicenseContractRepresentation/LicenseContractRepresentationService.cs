@@ -106,7 +106,7 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
         private void FillContractSupportType(SpreadSheetControl ssc, LicenseContractType licenseContractType, LicenseContractSupportType licenseContractSupportType)
         {
             // SaaS templates have no support type cell, so nothing is written for them.
-            if (licenseContractType == LicenseContractType.PrimeSaaSContract)
+            if (licenseContractType == LicenseContractType.SaaS)
                 return;
 
             // Any support type other than Gold is shown as Silver, matching the two combobox
@@ -139,7 +139,7 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
             licenseContract.Properties["LicenseContract_DateFrom"].Value = GetCurrentStartDate(ssc);
 
             LicenseContractHelper licenseContractHelper = new LicenseContractHelper();
-            if (licenseContractHelper.ParseLicenseContractType(licenseContract.Properties["LicenseContract_Type"].ValueAsString) == LicenseContractType.PrimeSaaSContract)
+            if (licenseContractHelper.ParseLicenseContractType(licenseContract.Properties["LicenseContract_Type"].ValueAsString) == LicenseContractType.SaaS)
                 return;
 
             licenseContract.Properties["LicenseContract_SupportType"].Value = GetLicenseContractSupportType(ssc);
@@ -238,12 +238,12 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
         /// </summary>
         public void ApplyQuantityRules(SpreadSheetControl ssc, LicenseRepresentationState state, CellChanged cellChanged)
         {
-            int quantityColumnIndex = state != null && state.LicenseContractType == LicenseContractType.PrimeOnSiteContract 
+            int quantityColumnIndex = state != null && state.LicenseContractType == LicenseContractType.OnSite 
                 ? OnSiteQuantityColumnIndex 
                 : SaaSQuantityColumnIndex;
 
             if (state == null 
-                || state.LicenseContractType == LicenseContractType.PrimeOnSiteContract 
+                || state.LicenseContractType == LicenseContractType.OnSite 
                 || cellChanged.ColumnIndex != quantityColumnIndex 
                 || cellChanged.SheetIndex != 0)
             {
@@ -295,7 +295,7 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
         /// </summary>
         public void UpdateItemPrice(ILicensePriceProvider priceProvider, SpreadSheetControl ssc, LicenseRepresentationState state, CellChanged cellChanged)
         {
-            int quantityColumnIndex = state != null && state.LicenseContractType == LicenseContractType.PrimeOnSiteContract
+            int quantityColumnIndex = state != null && state.LicenseContractType == LicenseContractType.OnSite
                 ? OnSiteQuantityColumnIndex 
                 : SaaSQuantityColumnIndex;
 
@@ -314,7 +314,7 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
             long packageNortaVexId = state.Mappings[cellChanged.RowIndex].PackageNortavexId;
             decimal actualPrice = priceProvider.GetPackagePrice(packageNortaVexId, quantity);
 
-            if (state.LicenseContractType == LicenseContractType.PrimeOnSiteContract)
+            if (state.LicenseContractType == LicenseContractType.OnSite)
             {
                 ssc.SetCellValue(0, OnSitePriceColumnIndex, cellChanged.RowIndex, actualPrice);
                 ssc.SetCellValue(0, OnSiteAmountColumnIndex, cellChanged.RowIndex, actualPrice * quantity);
@@ -385,7 +385,7 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
 
         private int GetContractLinePackageQuantity(SpreadSheetControl ssc, int rowIndex, LicenseContractType licenseContractType)
         {
-            var quantityColumnIndex = licenseContractType == LicenseContractType.PrimeSaaSContract ? SaaSQuantityColumnIndex : OnSiteQuantityColumnIndex;
+            var quantityColumnIndex = licenseContractType == LicenseContractType.SaaS ? SaaSQuantityColumnIndex : OnSiteQuantityColumnIndex;
             int quantity = 0;
             try
             {
@@ -402,7 +402,7 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
         private decimal GetContractLinePackageAmount(SpreadSheetControl ssc, int rowIndex, LicenseContractType licenseContractType)
         {
             // Despite its name this variable holds the amount column index.
-            var quantityColumnIndex = licenseContractType == LicenseContractType.PrimeSaaSContract ? SaaSAmountColumnIndex : OnSiteAmountColumnIndex;
+            var quantityColumnIndex = licenseContractType == LicenseContractType.SaaS ? SaaSAmountColumnIndex : OnSiteAmountColumnIndex;
             decimal amount = 0;
             try
             {
@@ -452,9 +452,9 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
 
             switch (licenseContractType)
             {
-                case LicenseContractType.PrimeSaaSContract:
+                case LicenseContractType.SaaS:
                     return Path.Combine(path, PrimeSaaSContractTemplateFilename);
-                case LicenseContractType.PrimeOnSiteContract:
+                case LicenseContractType.OnSite:
                     return Path.Combine(path, PrimeOnSiteContractTemplateFilename);
                 default:
                     // Only SaaS and OnSite contracts have templates.
@@ -532,7 +532,7 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
 
         private void FillContractLine(SpreadSheetControl ssc, LicenseContractItem item, int rowIndex, LicenseContractType licenseContractType)
         {
-            if (licenseContractType == LicenseContractType.PrimeOnSiteContract)
+            if (licenseContractType == LicenseContractType.OnSite)
             {
                 ssc.SetCellValue(0, OnSitePriceColumnIndex, rowIndex, item.Price);
                 ssc.SetCellValue(0, OnSiteQuantityColumnIndex, rowIndex, item.Quantity);

@@ -149,11 +149,11 @@ ORDER BY ItemWorkCalendar_DateStart DESC");
                 var priceGroupId = tables[AccountsTable].GetValueAsInt64(0, "Account_Sales_PrizeGroup_Dimension_ID");
                 // The price group's short text is read as a number, e.g. "3" becomes group 3;
                 // non-numeric text throws.
-                result.PriceGroupNumber = (PriceGroupNumber)(priceGroupId != 0 ? Convert.ToInt32(portal.Cache.GetItemTextShort(priceGroupId)) : (int)PriceGroupNumber.None);
+                result.PriceGroupNumber = (PriceGroupNumber)(priceGroupId != 0 ? Convert.ToInt32(portal.Cache.GetItemTextShort(priceGroupId)) : (int)default(PriceGroupNumber));
             }
 
             var projectPriceGroupId = tables[ProjectsTable].GetValueAsInt64(0, "Project_PrizeGroup_Dimension_ID");
-            result.ProjectPriceGroupNumber = projectPriceGroupId != 0 ? Convert.ToInt32(portal.Cache.GetItemTextShort(projectPriceGroupId)) : (int)PriceGroupNumber.None;
+            result.ProjectPriceGroupNumber = projectPriceGroupId != 0 ? Convert.ToInt32(portal.Cache.GetItemTextShort(projectPriceGroupId)) : (int)default(PriceGroupNumber);
 
             result.Prices = LoadPrices(tables[PersonnelProductsTable], ServicePriceType.Personnel)
                 .Concat(LoadPrices(tables[TeamProductsTable], ServicePriceType.Team));

@@ -57,12 +57,12 @@ namespace Nortavex.Business.Products.ServicePriceCalculator
         protected virtual PriceGroupNumber GetPriceGroupNumber(ServicePriceCalculatorParameters parameters, ServicePriceCalculatorSource source)
         {
             // An account without a price group falls back to group one.
-            if (source.PriceGroupNumber != PriceGroupNumber.None)
+            if (source.PriceGroupNumber != default(PriceGroupNumber))
             {
                 return source.PriceGroupNumber;
             }
 
-            return PriceGroupNumber.One;
+            return PriceGroupNumber.GroupOne;
         }
 
         /// <summary>

@@ -47,7 +47,7 @@ namespace Nortavex.Business.Purchase.ItemEmails
         protected override string GetRequestTemplateName(BusinessItemEmailType messageType)
         {
             /// We could always deliver via email attachment
-            if (messageType == BusinessItemEmailType.WeblinkOrDocument)
+            if (messageType == BusinessItemEmailType.WebLink)
             {
                 throw new NotImplementedException("Purchase documents do not support web links");
             }
@@ -132,7 +132,7 @@ namespace Nortavex.Business.Purchase.ItemEmails
         /// </summary>
         protected override Email AttachReports(DocumentBase item, Email email, BusinessItemEmailType emailType)
         {
-            if (emailType == BusinessItemEmailType.WeblinkOrDocument)
+            if (emailType == BusinessItemEmailType.WebLink)
             {
                 return email;
             }

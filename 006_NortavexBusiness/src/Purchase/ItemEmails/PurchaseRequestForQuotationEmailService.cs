@@ -38,7 +38,7 @@ namespace Nortavex.Business.Purchase.ItemEmails
         protected override string GetRequestTemplateName(BusinessItemEmailType messageType)
         {
             /// We could always deliver via email attachment
-            if (messageType == BusinessItemEmailType.WeblinkOrDocument)
+            if (messageType == BusinessItemEmailType.WebLink)
             {
                 throw new NotImplementedException("Purchase documents do not support web links");
             }

@@ -42,7 +42,7 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
             var existingTargetIdsSql = $@"SELECT CampaignTarget_ID, COALESCE(CampaignTarget_AccountContact_ID, CampaignTarget_Account_ID) AS Item_ID
 FROM terpCampaignTargets
 WHERE CampaignTarget_Project_ID = {campaignId}";
-            if (targetType == CampaignTargetType.Company)
+            if (targetType == CampaignTargetType.Account)
             {
                 // A company target is a row with no contact, so a contact-person target on the
                 // same account does not count as an existing company target.
@@ -50,7 +50,7 @@ WHERE CampaignTarget_Project_ID = {campaignId}";
 AND CampaignTarget_AccountContact_ID IS NULL
 AND CampaignTarget_Account_ID IN (" + string.Join(",", targetItemIds) + ")";
             }
-            else if (targetType == CampaignTargetType.CompanyContactPerson)
+            else if (targetType == CampaignTargetType.AccountContact)
             {
                 existingTargetIdsSql += @"
 AND CampaignTarget_AccountContact_ID IN  (" + string.Join(",", targetItemIds) + ")";

@@ -219,13 +219,13 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
             // An unknown target type creates nothing and returns 0 without raising an error.
             switch (command.CampaignTargetType)
             {
-                case CampaignTargetType.Company:
+                case CampaignTargetType.Account:
                     return CreateAccountTargets(command);
-                case CampaignTargetType.CompanyContactPerson:
+                case CampaignTargetType.AccountContact:
                     return CreateAccountContactTargets(command);
                 case CampaignTargetType.Employee:
                     return this.CreateEmployeeTargets(command);
-                case CampaignTargetType.Subscriber:
+                case CampaignTargetType.CampaignSubscriber:
                     return this.CreateSubscriberTargets(command);
                 default:
                     return 0;

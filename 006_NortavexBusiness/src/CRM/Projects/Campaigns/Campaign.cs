@@ -503,7 +503,7 @@ WHERE CampaignTarget_Project_ID = {ID}");
         private void CreateTargetsByContacts()
         {
             var targetContactIds = GetTargetsByContacts();
-            CreateTargets(targetContactIds, CampaignTargetType.Contact);
+            CreateTargets(targetContactIds, CampaignTargetType.AccountContact);
         }
 
         protected virtual IEnumerable<long> GetTargetsByPersonnels()
@@ -521,7 +521,7 @@ WHERE CampaignTarget_Project_ID = {ID}");
         private void CreateTargetsByPersonnels()
         {
             var targetPersonnelIds = GetTargetsByPersonnels();
-            CreateTargets(targetPersonnelIds, CampaignTargetType.Personnel);
+            CreateTargets(targetPersonnelIds, CampaignTargetType.Employee);
         }
 
         protected virtual IEnumerable<long> GetTargetsBySubscriber()
@@ -539,7 +539,7 @@ WHERE CampaignTarget_Project_ID = {ID}");
         private void CreateTargetsBySubscriber()
         {
             var subscriberIds = GetTargetsBySubscriber();
-            CreateTargets(subscriberIds, CampaignTargetType.Subscriber);
+            CreateTargets(subscriberIds, CampaignTargetType.CampaignSubscriber);
         }
 
         /// <summary>

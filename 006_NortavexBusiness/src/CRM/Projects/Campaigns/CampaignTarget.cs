@@ -117,7 +117,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
 
             switch (value)
             {
-                case CampaignTargetSubscriptionStatus.Active:
+                case CampaignTargetSubscriptionStatus.SubscriptionConfirmed:
                     // An existing StartDate is kept so that confirming a pending subscription
                     // records when it was requested. Only the confirmation date becomes now.
                     this.StartDate = this.StartDate ?? now;
@@ -125,7 +125,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                     this.EndDate = null;
                     this.EndConfirmationDate = null;
                     break;
-                case CampaignTargetSubscriptionStatus.PendingConfirmation:
+                case CampaignTargetSubscriptionStatus.SubscriptionPending:
                     // Each new start request restarts the subscription timeline, so any earlier
                     // confirmation and end dates are dropped.
                     this.StartDate = now;
@@ -133,13 +133,13 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                     this.EndDate = null;
                     this.EndConfirmationDate = null;
                     break;
-                case CampaignTargetSubscriptionStatus.Ended:
+                case CampaignTargetSubscriptionStatus.CancellationConfirmed:
                     // As with Active, an end that was requested earlier keeps its request date,
                     // and only the confirmation becomes now. The start dates are left as they are.
                     this.EndDate = this.EndDate ?? now;
                     this.EndConfirmationDate = now;
                     break;
-                case CampaignTargetSubscriptionStatus.PendingEndConfirmation:
+                case CampaignTargetSubscriptionStatus.CancellationPending:
                     this.EndDate = now;
                     this.EndConfirmationDate = null;
                     break;
@@ -237,7 +237,7 @@ WHERE Project_ID = {campaignId}";
             // The licence check runs only when this save turns the target into an Active
             // subscription and the target is active. Other edits never count against the licence.
             if (!Properties["CampaignTarget_SubscriptionStatus"].HasChanged ||
-                (CampaignTargetSubscriptionStatus) this.Properties["CampaignTarget_SubscriptionStatus"].ValueAsInt32 != CampaignTargetSubscriptionStatus.Active ||
+                (CampaignTargetSubscriptionStatus) this.Properties["CampaignTarget_SubscriptionStatus"].ValueAsInt32 != CampaignTargetSubscriptionStatus.SubscriptionConfirmed ||
                 !this.Properties["CampaignTarget_Active"].ValueAsBoolean)
             {
                 return;
@@ -264,7 +264,7 @@ WHERE Project_ID = {campaignId}";
                 // are counted along with Active ones.
                 var query = $@"SELECT COUNT(1) FROM terpCampaignTargets
 WHERE CampaignTarget_Active = 1
-AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatus.Active},{(int) CampaignTargetSubscriptionStatus.PendingEndConfirmation})
+AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatus.SubscriptionConfirmed},{(int) CampaignTargetSubscriptionStatus.CancellationPending})
 {filterOutItself}";
 
                 if ((int) Portal.GetSQLValue(query) < campaignTargetLicenseLimit)
@@ -284,8 +284,8 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             // or pending subscription is refused.
             if (!this.SubscriberIsActive)
                 throw new InvalidOperationException("Subscriber is inactive");
-            if (SubscriptionStatus == CampaignTargetSubscriptionStatus.PendingConfirmation ||
-                SubscriptionStatus == CampaignTargetSubscriptionStatus.Active)
+            if (SubscriptionStatus == CampaignTargetSubscriptionStatus.SubscriptionPending ||
+                SubscriptionStatus == CampaignTargetSubscriptionStatus.SubscriptionConfirmed)
             {
                 throw new InvalidOperationException(string.Format("Campaign target is status {0} cannot be started", SubscriptionStatus));
             }
@@ -301,8 +301,8 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             // Active immediately.
             SetSubscriptionStatus(
                 campaignData.SubscriptionType == CampaignSubscriptionType.DoubleOptIn
-                    ? CampaignTargetSubscriptionStatus.PendingConfirmation
-                    : CampaignTargetSubscriptionStatus.Active,
+                    ? CampaignTargetSubscriptionStatus.SubscriptionPending
+                    : CampaignTargetSubscriptionStatus.SubscriptionConfirmed,
                 Portal.User.DisplayName);
         }
 
@@ -318,18 +318,18 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             {
                 throw new InvalidOperationException("Subscription needs to be started to be confirmed");
             }
-            SetSubscriptionStatus(CampaignTargetSubscriptionStatus.Active, initiator);
+            SetSubscriptionStatus(CampaignTargetSubscriptionStatus.SubscriptionConfirmed, initiator);
         }
 
         public void ExpirePendingConfirmation()
         {
-            if (this.SubscriptionStatus == CampaignTargetSubscriptionStatus.PendingConfirmation)
+            if (this.SubscriptionStatus == CampaignTargetSubscriptionStatus.SubscriptionPending)
             {
                 // An unconfirmed double opt-in subscription that expires ends at once. The Ended
                 // case leaves the start dates untouched and stamps the end dates with now.
-                SetSubscriptionStatus(CampaignTargetSubscriptionStatus.Ended, Portal.User.DisplayName);
+                SetSubscriptionStatus(CampaignTargetSubscriptionStatus.CancellationConfirmed, Portal.User.DisplayName);
             }
-            else if (this.SubscriptionStatus == CampaignTargetSubscriptionStatus.PendingEndConfirmation)
+            else if (this.SubscriptionStatus == CampaignTargetSubscriptionStatus.CancellationPending)
             {
                 // Active overwrites StartConfirmationDate with now and clears both end dates.
                 // Saving the start dates first and restoring them afterwards turns an expired
@@ -337,7 +337,7 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
                 // confirmation time.
                 var startDate = this.StartDate;
                 var startConfirmationDate = this.StartConfirmationDate;
-                SetSubscriptionStatus(CampaignTargetSubscriptionStatus.Active, Portal.User.DisplayName);
+                SetSubscriptionStatus(CampaignTargetSubscriptionStatus.SubscriptionConfirmed, Portal.User.DisplayName);
                 this.StartDate = startDate;
                 this.StartConfirmationDate = startConfirmationDate;
             }
@@ -351,8 +351,8 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
         public void EndSubscription()
         {
             // Ending is refused once an end is already pending or done.
-            if (SubscriptionStatus == CampaignTargetSubscriptionStatus.PendingEndConfirmation ||
-                SubscriptionStatus == CampaignTargetSubscriptionStatus.Ended)
+            if (SubscriptionStatus == CampaignTargetSubscriptionStatus.CancellationPending ||
+                SubscriptionStatus == CampaignTargetSubscriptionStatus.CancellationConfirmed)
             {
                 throw new InvalidOperationException(string.Format("Campaign target is status {0} cannot be cancelled", SubscriptionStatus));
             }
@@ -361,8 +361,8 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
 
             SetSubscriptionStatus(
                 campaignData.SubscriptionType == CampaignSubscriptionType.DoubleOptIn
-                    ? CampaignTargetSubscriptionStatus.PendingEndConfirmation
-                    : CampaignTargetSubscriptionStatus.Ended,
+                    ? CampaignTargetSubscriptionStatus.CancellationPending
+                    : CampaignTargetSubscriptionStatus.CancellationConfirmed,
                 Portal.User.DisplayName);
         }
 
@@ -376,7 +376,7 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             {
                 throw new InvalidOperationException("Subscription needs to be ended to be confirmed");
             }
-            SetSubscriptionStatus(CampaignTargetSubscriptionStatus.Ended, initiator);
+            SetSubscriptionStatus(CampaignTargetSubscriptionStatus.CancellationConfirmed, initiator);
         }
 
         [CallableAction(CallableActionMode.Edit)]
@@ -386,8 +386,8 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
                 throw new InvalidOperationException("Subscriber is inactive");
             // Only pending statuses have a confirmation to resend. The event is queued and
             // executed in its own transaction, without saving the target.
-            if (SubscriptionStatus != CampaignTargetSubscriptionStatus.PendingEndConfirmation && 
-                SubscriptionStatus != CampaignTargetSubscriptionStatus.PendingConfirmation)
+            if (SubscriptionStatus != CampaignTargetSubscriptionStatus.CancellationPending && 
+                SubscriptionStatus != CampaignTargetSubscriptionStatus.SubscriptionPending)
             {
                 throw new InvalidOperationException($"Wrong status for requesting confirmation {SubscriptionStatus}");
             }
@@ -452,15 +452,15 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             // need both dates or neither of them.
             switch (this.SubscriptionStatus)
             {
-                case CampaignTargetSubscriptionStatus.Active:
-                case CampaignTargetSubscriptionStatus.PendingConfirmation:
+                case CampaignTargetSubscriptionStatus.SubscriptionConfirmed:
+                case CampaignTargetSubscriptionStatus.SubscriptionPending:
                     if (this.StartDate == null || this.EndDate != null)
                     {
                         throw new InvalidOperationException($"{this.SubscriptionStatus} requires start and no end date");
                     }
                     break;
-                case CampaignTargetSubscriptionStatus.Ended:
-                case CampaignTargetSubscriptionStatus.PendingEndConfirmation:
+                case CampaignTargetSubscriptionStatus.CancellationConfirmed:
+                case CampaignTargetSubscriptionStatus.CancellationPending:
                     // Both dates missing is also accepted, so an ended target without any dates
                     // passes this check.
                     if ((this.StartDate == null) != (this.EndDate == null))
@@ -557,7 +557,7 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             {
                 return Portal.Cache.GetItemBoolean(relatedItemUniqueId.Id, "[{Account_Active}]");
             }
-            if (type == CampaignTargetType.Personnel)
+            if (type == CampaignTargetType.Employee)
             {
                 return Portal.Cache.GetItemBoolean(relatedItemUniqueId.Id, "[{Personnel_Active}]");
             }
@@ -615,8 +615,8 @@ VALUES ({(targetId.Id == 0 ? ResolveID.GetResolverString(dbs, targetId.Guid) : t
             var service = ContainerFactory.GetItem<ICampaignTargetEventService>();
             // Both end statuses queue an ended event. All other statuses queue a started event,
             // whether pending or active.
-            if (targetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.PendingEndConfirmation ||
-                targetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.Ended)
+            if (targetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.CancellationPending ||
+                targetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.CancellationConfirmed)
             {
                 service.QueueSubscriptionEndedToDBScript(dbs, eventSource);
             }
@@ -856,14 +856,14 @@ WHERE CampaignTarget_ID IN ({String.Join(", ", ids)})";
             {
                 // An already ended subscription is left untouched. It is neither re-stamped nor
                 // re-logged.
-                if (SubscriptionStatus == CampaignTargetSubscriptionStatus.Ended)
+                if (SubscriptionStatus == CampaignTargetSubscriptionStatus.CancellationConfirmed)
                 {
                     // Do not resend unsubscribe confirmation request
                     return;
                 }
 
                 SetSubscriptionStatus(
-                    CampaignTargetSubscriptionStatus.Ended, 
+                    CampaignTargetSubscriptionStatus.CancellationConfirmed, 
                     this.Portal.User.DisplayName);
 
                 // Suppression is set only when the status actually changes, so a forced end sends

@@ -117,7 +117,7 @@ LEFT OUTER JOIN terpAccountsContacts ON CampaignTarget_AccountContact_ID = Accou
             dbs.AddCheck(CheckType.KeepNotTrue, $@"SELECT 1 
 FROM terpCampaignTargets 
 WHERE CampaignTarget_Active = 1  
-AND CampaignTarget_SubscriptionStatus IN ({(int)CampaignTargetSubscriptionStatus.Active}, {(int)CampaignTargetSubscriptionStatus.Bounced})
+AND CampaignTarget_SubscriptionStatus IN ({(int)CampaignTargetSubscriptionStatus.SubscriptionConfirmed}, {(int)CampaignTargetSubscriptionStatus.Bounced})
 HAVING COUNT(1) > {maxCampaignTargetsCount}");
             dbs.AddMark(string.Empty);
             dbs.AddEndIf();

@@ -94,7 +94,7 @@ WHERE CampaignTarget_ID IN ({ string.Join(",", currentItems) })";
 FROM terpCampaignTargets
 INNER JOIN tbw2Items ON Item_ID = CampaignTarget_ID
 WHERE CampaignTarget_SubscriptionStatus IN
-({(int)CampaignTargetSubscriptionStatus.Active},{(int)CampaignTargetSubscriptionStatus.Bounced}, {(int)CampaignTargetSubscriptionStatus.Unsubscribed})";
+({(int)CampaignTargetSubscriptionStatus.SubscriptionConfirmed},{(int)CampaignTargetSubscriptionStatus.Bounced}, {(int)CampaignTargetSubscriptionStatus.CancellationConfirmed})";
             var rows = portal.GetTable(sqlSelect).GetTableRows();
 
             return rows

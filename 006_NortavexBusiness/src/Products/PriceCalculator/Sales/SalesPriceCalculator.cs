@@ -54,13 +54,13 @@ namespace Nortavex.Business.Products.PriceCalculator.Sales
         /// </summary>
         protected virtual PriceGroupNumber GetPriceGroupNumber(SalesPriceCalculatorParameters parameters, SalesPriceCalculatorSource source)
         {
-            if (source.PriceGroupNumber != PriceGroupNumber.None)
+            if (source.PriceGroupNumber != default(PriceGroupNumber))
                 return source.PriceGroupNumber;
 
-            if (source.AccountPriceGroupNumber != PriceGroupNumber.None)
+            if (source.AccountPriceGroupNumber != default(PriceGroupNumber))
                 return source.AccountPriceGroupNumber;
 
-            return PriceGroupNumber.One;
+            return PriceGroupNumber.GroupOne;
         }
 
         /// <summary>

@@ -23,6 +23,21 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
         /// <summary>
         /// The subscriber clicked the unsubscribe link in email, but has not yet confirmed it.
         /// </summary>
-        CancellationPending
+        CancellationPending,
+
+        /// <summary>
+        /// The target was taken off the campaign (the deactivation service sets it); it gets no e-mails.
+        /// </summary>
+        Inactive,
+
+        /// <summary>
+        /// E-mails to the subscriber came back undelivered.
+        /// </summary>
+        Bounced,
+
+        /// <summary>
+        /// No status recorded; the activity generation counts it as active.
+        /// </summary>
+        Undefined
     }
 }

@@ -28,12 +28,12 @@ namespace Nortavex.Business.Activities.Generation.GenerationStates.DataProviders
 			{
 				accountId = data.SubscriberUniqueId.Id;
 			}
-			else if (type == CampaignTargetType.Person)
+			else if (type == CampaignTargetType.AccountContact)
 			{
 				accountId = portal.Cache.GetItemID(data.SubscriberUniqueId.Id, "[{AccountContact_Account_ID}]");
 				accountContactId = data.SubscriberUniqueId.Id;
 			}
-			else if (type == CampaignTargetType.Personnel)
+			else if (type == CampaignTargetType.Employee)
 			{
 				personnelId = data.SubscriberUniqueId.Id;
 			}
