@@ -46,7 +46,7 @@ WHERE
     DBLength_Item_ID = {portal.User.ID} AND 
     DBLength_Length / 1000 > Personnel_ActivitiesQuota AND 
     Personnel_ActivitiesQuota <> 0 AND 
-    DBLength_Key = {(int)UserDBQuotaTypes.Activity}
+    DBLength_Key = {(int)UserDBQuotaTypes.ActivitiesWithAttachments}
 UNION
 SELECT DBLength_Item_ID, DBLength_Key, DBLength_Length, Personnel_DocumentsQuota AS DBQuota 
 FROM twofDBLengths
@@ -55,7 +55,7 @@ WHERE
     DBLength_Item_ID = {portal.User.ID} AND 
     DBLength_Length / 1000 > Personnel_DocumentsQuota AND 
     Personnel_DocumentsQuota <> 0 AND
-    DBLength_Key = {(int)UserDBQuotaTypes.Document}
+    DBLength_Key = {(int)UserDBQuotaTypes.Documents}
 UNION
 SELECT DBLength_Item_ID, DBLength_Key, DBLength_Length, Team_ActivitiesQuota AS DBQuota 
 FROM twofDBLengths
@@ -100,11 +100,11 @@ WHERE DBLength_Length / 1000 >= Team_ActivitiesQuota AND Team_ActivitiesQuota <>
                     var checkResult = new DBQuoteCheckInfo();
                     switch (quotaType)
                     {
-                        case UserDBQuotaTypes.Activity:
+                        case UserDBQuotaTypes.ActivitiesWithAttachments:
                             checkResult.Key = "UserDBQuotaActivitiesOverMax";
                             break;
 
-                        case UserDBQuotaTypes.Document:
+                        case UserDBQuotaTypes.Documents:
                             checkResult.Key = "UserDBQuotaDocumentsOverMax";
                             break;
 

@@ -108,18 +108,18 @@ namespace Nortavex.Business.Licensing
 
                 switch (quantityType)
                 {
-                    case LicensePackageQuantityType.DatabaseQuota:
+                    case LicensePackageQuantityType.DatabaseQuotaMb:
                         this.Properties["Runtime_DatabaseQuotaMb"].ManagedValue = quantity;
                         break;
-                    case LicensePackageQuantityType.ArchiveQuota:
+                    case LicensePackageQuantityType.ArchiveQuotaMb:
                         this.Properties["Runtime_ArchiveQuotaMb"].ManagedValue = quantity;
                         break;
-                    case LicensePackageQuantityType.Company:
+                    case LicensePackageQuantityType.NumberOfCompanies:
                         // Company rows add the summed amount, while company sets add only the
                         // largest single set size, regardless of how many are bought.
                         this.Properties["Runtime_NumberOfCompanies"].ManagedValue = this.Properties["Runtime_NumberOfCompanies"].ValueAsInt64 + quantity;
                         break;
-                    case LicensePackageQuantityType.CompanySet:
+                    case LicensePackageQuantityType.NumberOfAdditionalCompanies:
                         this.Properties["Runtime_NumberOfCompanies"].ManagedValue = this.Properties["Runtime_NumberOfCompanies"].ValueAsInt64
                             + tbPackageQuantities.GetValueAsDecimal(i, "MaxQuantity");
                         break;

@@ -155,12 +155,12 @@ namespace Nortavex.Business.Licensing
             // no remaining CALs.
             if (licenseSum == 0)
             {
-                return CalAvailability.NoRemainingCals;
+                return CalAvailability.AllLicensesInUse;
             }
 
             if (!licenseEnabled)
             {
-                return CalAvailability.ClientNotPermitted;
+                return CalAvailability.ModuleNotLicensed;
             }
 
             // Calculate the number os cals for license installed of the family
@@ -170,10 +170,10 @@ namespace Nortavex.Business.Licensing
             // CAL is already taken by others.
             if(installedQuantity <= usedQuantity)
             {
-                return CalAvailability.ConcurrentUserLimitReached;
+                return CalAvailability.AllModuleLicensesInUse;
             }
 
-            return CalAvailability.OK;
+            return CalAvailability.Available;
         }
     }
 }

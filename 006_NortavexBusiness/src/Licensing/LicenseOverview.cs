@@ -656,7 +656,7 @@ UNION ALL
                     // Only a matching license, or one with validation warnings, is accepted. Any
                     // other state is turned into an error that names the state.
                     var state = OblaTec.BW2Browser.ClientLicenseChecker.Instance.UploadLicense(fileContent);
-                    if (state != LicenseState.LicenseMatching && state != LicenseState.LicenseValidationWarning) {
+                    if (state != LicenseState.Valid && state != LicenseState.InGracePeriod) {
                         throw new LicenseException("The file has not been imported, because license validation indicated the following state: "
                                                        + Enum.GetName(typeof(LicenseState), state) + ". Check web server log for detailed information.");
                     }
@@ -988,15 +988,15 @@ ON p1.LicensePackage_NortavexId = p2.LicensePackage_NortavexId AND p1.LicensePac
         private async Task LoadLicenseRequestStatus() {
             var requestStatus = await GetLicenseRequestStatus();
             switch (requestStatus) {
-                case LicenseRequestStatus.Found:
+                case LicenseRequestStatus.Completed:
                     return;
-                case LicenseRequestStatus.NotFound:
+                case LicenseRequestStatus.None:
                     if (InProcessContractId != 0) {
                         throw new InvalidOperationException("License request is deleted on server, while client have contracts in [Released] and [In process] statuses");
                     }
                     SetLicenseContractStatus(ReleasedContractId, Constants.Security.Dimensions.LicenseContractStatusInProcess.Id);
                     break;
-                case LicenseRequestStatus.Waiting:
+                case LicenseRequestStatus.InProcess:
                     SetLicenseContractStatus(ReleasedContractId, Constants.Security.Dimensions.LicenseContractStatusWaiting.Id);
                     break;
             }

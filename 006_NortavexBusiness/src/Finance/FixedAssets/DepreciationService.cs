@@ -52,7 +52,7 @@ namespace Nortavex.Business.Finance.FixedAssets
             }
             // A module licence count of zero stops the run before any data is loaded or any
             // document is posted.
-            if (ClientLicenseChecker.Instance.GetMaxModuleCalsByModule(ClientLicenseChecker.ModNr.FixedAssetAccounting) == 0)
+            if (ClientLicenseChecker.Instance.GetMaxModuleCalsByModule(LicenseModuleNumbers.FixedAssetAccounting) == 0)
             {
                 throw new LocalizableException("FixedAssetAccountingNotLicensed", "Fixed asset accounting is not licensed");
             }

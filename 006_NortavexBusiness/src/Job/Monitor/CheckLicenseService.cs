@@ -16,17 +16,17 @@ namespace Nortavex.Business.Job.Monitor
             // unknown state still fails the check at Critical level.
             switch (ClientLicenseChecker.Instance.LicenseInfo.State)
             {
-                case LicenseState.GracePeriod:
+                case LicenseState.InGracePeriod:
                     // Grace period is logged as a Warning but still returns false, so the check is
                     // unhealthy before the licence has expired.
                     trace.TraceEvent(TraceEventType.Warning, 1003, "Portal license is in grace period");
                     result = false;
                     break;
-                case LicenseState.Expired:
+                case LicenseState.InvalidPeriod:
                     trace.TraceEvent(TraceEventType.Error, 1003, "Portal license is expired");
                     result = false;
                     break;
-                case LicenseState.OK:
+                case LicenseState.Valid:
                     result = true;
                     break;
                 default:

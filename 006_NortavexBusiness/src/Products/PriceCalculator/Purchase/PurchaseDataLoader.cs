@@ -209,7 +209,7 @@ AND (
 			{
 				result.Add(new PriceData
 				{
-					PriceType = PriceType.SupplierPrice,
+					PriceType = PriceType.Account,
 					CurrencyId = t.GetValueAsInt64(row, "Discount_Currency_ID"),
 					Price = t.GetValueAsDecimal(row, "Discount_Discount01")
 				});
@@ -240,7 +240,7 @@ AND (
 					{
 						result.Add(new PriceData
 						{
-							PriceType = PriceType.ScalePrice,
+							PriceType = PriceType.Special,
 							CurrencyId = currencyId,
 							Price = value,
 							GroupNumber = (PriceGroupNumber)groupNumber
@@ -308,10 +308,10 @@ AND (
 			// An unknown boid throws, so the boid list used in the discount query must only
 			// contain these two types.
 			if (boid == Constants.Products.Objects.ProductPurchaseDiscount.Id)
-				return PurchaseDiscountType.ProductDiscount;
+				return PurchaseDiscountType.Product;
 
 			if (boid == Constants.Products.Objects.ProductGroupPurchaseDiscount.Id)
-				return PurchaseDiscountType.ProductGroupDiscount;
+				return PurchaseDiscountType.ProductGroup;
 
 			throw new ArgumentException("Unsupported discount type");
 		}

@@ -208,7 +208,7 @@ AND Account_Sales_DiscountGroup_Dimension_ID = Discount_Account_Sales_DiscountGr
             {
                 result.Add(new PriceData
                 {
-                    PriceType = PriceType.Customer,
+                    PriceType = PriceType.Account,
                     CurrencyId = t.GetValueAsInt64(i, "Discount_Currency_ID"),
                     Price = t.GetValueAsDecimal(i, "Discount_Discount01")
                 });
@@ -232,7 +232,7 @@ AND Account_Sales_DiscountGroup_Dimension_ID = Discount_Account_Sales_DiscountGr
                     {
                         result.Add(new PriceData
                         {
-                            PriceType = PriceType.Scale,
+                            PriceType = PriceType.Special,
                             CurrencyId = currencyId,
                             Price = price,
                             GroupNumber = (PriceGroupNumber)j
@@ -280,22 +280,22 @@ AND Account_Sales_DiscountGroup_Dimension_ID = Discount_Account_Sales_DiscountGr
         {
             if (boid == Objects.ProductSalesDiscount.Id)
             {
-                return SalesDiscountType.ProductForAccount;
+                return SalesDiscountType.Product;
             }
 
             if (boid == Objects.ProductGroupSalesDiscount.Id)
             {
-                return SalesDiscountType.ProductForAccountGroup;
+                return SalesDiscountType.ProductGroup;
             }
 
             if (boid == Objects.ProductAccountGroupSalesDiscount.Id)
             {
-                return SalesDiscountType.ProductGroupForAccount;
+                return SalesDiscountType.ProductGroupCustomerGroup;
             }
 
             if (boid == Objects.AccountGroupSalesDiscount.Id)
             {
-                return SalesDiscountType.ProductGroupForAccountGroup;
+                return SalesDiscountType.CustomerGroup;
             }
 
             throw new ArgumentException("Unsupported discount type");

@@ -16,7 +16,7 @@ namespace Nortavex.Business.Products.PriceCalculator.Purchase.Rules
         {
             // Zero prices and prices in other currencies are ignored, so a row with a price of 0
             // never becomes the minimum.
-            var prices = source.Prices.Where(x => x.PriceType == PriceType.Scale
+            var prices = source.Prices.Where(x => x.PriceType == PriceType.Special
                                                   && x.CurrencyId == parameters.CurrencyId
                                                   && x.Price != decimal.Zero)
                 .Select(x => x.Price);

@@ -16,7 +16,7 @@ namespace Nortavex.Business.Products.PriceCalculator.Purchase.Rules
         {
             // Uses Customer-type price rows, keeping only nonzero prices in the requested
             // currency.
-            var prices = source.Prices.Where(x => x.PriceType == PriceType.Customer
+            var prices = source.Prices.Where(x => x.PriceType == PriceType.Account
                                                   && x.CurrencyId == parameters.CurrencyId
                                                   && x.Price != decimal.Zero)
                 .Select(x => x.Price);

@@ -25,7 +25,7 @@ namespace Nortavex.Business.Products.PriceCalculator.Sales.Rules
         {
             var discounts = source.Discounts
                 .Where(x =>
-                    x.DiscountType == SalesDiscountType.SalesClassDiscount &&
+                    x.DiscountType == SalesDiscountType.CustomerGroup &&
                     x.GroupNumber == priceGroupNumber &&
                     x.CustomerDiscountGroupId == discountGroupId);
 

@@ -20,7 +20,7 @@ namespace Nortavex.Business.Products.PriceCalculator.Sales.Rules
         {
             // Zero prices are ignored so an empty price row cannot become the minimum.
             var prices = source.Prices
-                .Where(x => x.PriceType == PriceType.CustomerPrice && x.CurrencyId == parameters.CurrencyId && x.Price != 0)
+                .Where(x => x.PriceType == PriceType.Account && x.CurrencyId == parameters.CurrencyId && x.Price != 0)
                 .Select(x => x.Price);
 
             if (prices.Any())

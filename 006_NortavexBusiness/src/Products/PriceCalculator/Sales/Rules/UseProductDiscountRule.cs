@@ -30,7 +30,7 @@ namespace Nortavex.Business.Products.PriceCalculator.Sales.Rules
 
             var discounts = source.Discounts
                 .Where(x =>
-                    x.DiscountType == SalesDiscountType.ProductDiscount &&
+                    x.DiscountType == SalesDiscountType.Product &&
                     x.GroupNumber == priceGroupNumber);
 
             if (discounts.Any())

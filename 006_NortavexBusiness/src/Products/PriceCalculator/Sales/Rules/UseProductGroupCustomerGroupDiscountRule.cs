@@ -24,7 +24,7 @@ namespace Nortavex.Business.Products.PriceCalculator.Sales.Rules
         {
             var discounts = source.Discounts
                 .Where(x =>
-                    x.DiscountType == SalesDiscountType.ProductGroupCustomerDiscount &&
+                    x.DiscountType == SalesDiscountType.ProductGroupCustomerGroup &&
                     x.GroupNumber == priceGroupNumber &&
                     x.CustomerDiscountGroupId == discountGroupId);
 

@@ -29,7 +29,7 @@ namespace Nortavex.Business.Products.PriceCalculator.Sales.Rules
 
             var discounts = source.Discounts
                 .Where(x =>
-                    x.DiscountType == SalesDiscountType.ProductGroupDiscount &&
+                    x.DiscountType == SalesDiscountType.ProductGroup &&
                     x.GroupNumber == priceGroupNumber);
             if (discounts.Any())
             {

@@ -23,7 +23,7 @@ namespace Nortavex.Business.Products.PriceCalculator.Sales.Rules
             // Only sales prices in the requested currency and resolved price group count, and zero
             // entries are dropped.
             var prices = source.Prices
-                .Where(x => x.PriceType == PriceType.SalesPrice && x.CurrencyId == parameters.CurrencyId && x.Price != 0
+                .Where(x => x.PriceType == PriceType.Special && x.CurrencyId == parameters.CurrencyId && x.Price != 0
                     && x.GroupNumber == priceGroupNumber)
                 .Select(x => x.Price);
 
