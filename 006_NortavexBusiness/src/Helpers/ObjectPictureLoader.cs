@@ -91,7 +91,7 @@ ORDER BY Item_MutationDate DESC",
                 using (var bitmap = new Bitmap(ms))
                 {
                     var service = Nortavex.ContainerFactory.GetItem<IPictureResizingService>(null);
-                    return service.Resize(bitmap, avatarWidth, avatarHeight, PictureResizingMode.Cut);
+                    return service.Resize(bitmap, avatarWidth, avatarHeight, PictureResizingMode.ResizeToTarget);
                 }
             }
             catch (Exception ex)

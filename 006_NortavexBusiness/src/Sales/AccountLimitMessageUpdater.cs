@@ -52,7 +52,7 @@ namespace Nortavex.Business.Sales
         {
             Nortavex.LocalizableMessage lm;
 
-            if (type == MessageType.Sales)
+            if (type == MessageType.SalesCreditLimit)
             {
                 lm = new Nortavex.LocalizableMessage("SalesCreditLimitOverrunErrorMessage", "Sales credit limit is exceeded by [{overrun:f2}] [{currency:Short}]");
             }
@@ -78,7 +78,7 @@ namespace Nortavex.Business.Sales
             var bi = ai.CreateItem("b32531fa-6756-45b7-8294-395b8706b1c6", false); //message rule
 
             SetCaptions(bi, overrun, type);
-            if (type == MessageType.Sales)
+            if (type == MessageType.SalesCreditLimit)
             {
                 bi.Properties["ItemMessage_Category_Dimension_ID"].Value = _portal.GetItemIDbyGUID("5df14565-df84-4314-b6f6-8427b5eb75f9");// ItemMessagCategory_Caption 'Sales Credit Limit Overrun'
             }

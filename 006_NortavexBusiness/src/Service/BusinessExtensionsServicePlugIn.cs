@@ -104,13 +104,13 @@ namespace Nortavex.Business.Service
               {
               }
 
-				if (_status == ServicePlugInStatus.Starting)
+				if (_status == ServicePlugInStatus.NotInitialized)
 				{
 					_status = ServicePlugInStatus.Stopped;
 				}
 				else
 				{
-					_status = ServicePlugInStatus.Stopping;
+					_status = ServicePlugInStatus.Terminating;
 				}
 				// Wakes the wait in Start so it sees the new status at once.
 				Monitor.Pulse(this);

@@ -214,7 +214,7 @@ namespace Nortavex.Business.CRM.Activity
             if (PublicKeyCanBeImported())
             {
                 if (SignatureStatus
-                    == DigitalSignatureStatus.SignatureTrustedAuthority)
+                    == DigitalSignatureStatus.Signed)
                 {
                     Host.AddHistoryEntry(
                         AttachedCertificateVerifiedKey,
@@ -389,7 +389,7 @@ namespace Nortavex.Business.CRM.Activity
             // Without the trusted-authority flag the signature is shown as grey, meaning not
             // signed. With the flag plus any other bit set, the exact equality check below turns
             // the icon red.
-            if (!signatureStatus.HasFlag(DigitalSignatureStatus.SignatureTrustedAuthority))
+            if (!signatureStatus.HasFlag(DigitalSignatureStatus.Signed))
             {
                 icon.PictureKey = "GenSealGrey";
                 icon.TooltipText = smimeTooltipHelper.Value.GetSignatureTooltipText(false, SenderEmail);
@@ -401,7 +401,7 @@ namespace Nortavex.Business.CRM.Activity
 
             if (certificateMetadata != null
                 && certificateMetadata.IsValidNow
-                && signatureStatus == DigitalSignatureStatus.SignatureTrustedAuthority)
+                && signatureStatus == DigitalSignatureStatus.Signed)
             {
                 icon.PictureKey = "GenSealGreen";
             }
@@ -443,7 +443,7 @@ namespace Nortavex.Business.CRM.Activity
             switch (DecryptionStatus)
             {
                 default:
-                case EmailDecryptionStatus.NotEncrypted:
+                case EmailDecryptionStatus.None:
                     icon.PictureKey = "GenLockGrey";
                     icon.TooltipText = string.Empty;
                     break;
@@ -453,12 +453,12 @@ namespace Nortavex.Business.CRM.Activity
                     icon.TooltipText = GetCaptionByKey("Decrypted");
                     break;
                 
-                case EmailDecryptionStatus.NotDecrypted:
+                case EmailDecryptionStatus.CanNotDecrypt:
                     icon.PictureKey = "GenLockRed";
                     icon.TooltipText = GetCaptionByKey("Encrypted");
                     break;
                 
-                case EmailDecryptionStatus.UntrustedCertificate:
+                case EmailDecryptionStatus.DecryptedInvalidCertificate:
                     icon.PictureKey = "GenLockRed";
                     icon.TooltipText = GetCaptionByKey("UntrustedCertificate");
                     break;

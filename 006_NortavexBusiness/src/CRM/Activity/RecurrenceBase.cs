@@ -221,7 +221,7 @@ namespace Nortavex.Business.CRM.Activity
 					// finally.
 					var createdRecurrence = RecurrenceFactory.CreateRecurrence(this);
 					var differences = value.GetDifferences(createdRecurrence);
-					if (differences != RecurrenceDifferences.NoDifference)
+					if (differences != RecurrenceDifferences.None)
 					{
 						throw new InvalidOperationException(
 							string.Format("Assigned recurrence is different from the value: {0}", differences));

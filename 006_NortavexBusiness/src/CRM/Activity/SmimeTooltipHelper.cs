@@ -90,11 +90,11 @@ namespace Nortavex.Business.CRM.Activity
             template.SetString("certIssuedBy", certificateMetadata.IssuedBy ?? GetCaptionByKey("NotAvailable"));
             template.SetLocalizableMessage("certValidity",
                 GetCertificateValidityText(certificateMetadata?.ValidFrom, certificateMetadata?.ValidUntil));
-            template.SetTranslation("certTampered", signatureStatus.HasFlag(DigitalSignatureStatus.SignatureTampered) ? "Yes" : "No");
+            template.SetTranslation("certTampered", signatureStatus.HasFlag(DigitalSignatureStatus.MessageTampered) ? "Yes" : "No");
             template.SetTranslation("certExpired", signatureStatus.HasFlag(DigitalSignatureStatus.SignatureExpired) ? "Yes" : "No");
-            template.SetTranslation("certSignerMatches", !signatureStatus.HasFlag(DigitalSignatureStatus.SignerMismatch) ? "Yes" : "No");
+            template.SetTranslation("certSignerMatches", !signatureStatus.HasFlag(DigitalSignatureStatus.SignerAndSenderDoNotMatch) ? "Yes" : "No");
             template.SetTranslation("certRevoked", signatureStatus.HasFlag(DigitalSignatureStatus.CertificateRevoked) ? "Yes" : "No");
-            template.SetTranslation("certTrusted", !signatureStatus.HasFlag(DigitalSignatureStatus.InvalidCertificate) ? "Yes" : "No");
+            template.SetTranslation("certTrusted", !signatureStatus.HasFlag(DigitalSignatureStatus.Untrusted) ? "Yes" : "No");
             return LocalizableMessageTranslator.Translate(template);
         }
 

@@ -93,7 +93,7 @@ ORDER BY MaintenanceTask_MaintenanceService_ID, MaintenanceTask_NodeOrder")
                     MaintenanceServiceId = r.AsInt64("MaintenanceTask_MaintenanceService_ID"),
                     MaintenanceTaskId = r.AsInt64("MaintenanceTask_ID"),
                     Name = r.AsString("MaintenanceTask_Name"),
-                    Status = ChecklistItemStatus.Defined
+                    Status = ChecklistItemStatus.NotStarted
                 })
                 .ToList();
         }

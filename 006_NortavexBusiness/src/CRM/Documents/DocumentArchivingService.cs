@@ -77,7 +77,7 @@ namespace Nortavex.Business.CRM.Documents
                 }
 
                 //since we will update database, we need to save protocol as well
-                SaveDocumentProtocol(documentItem, userId, DocumentActionType.DocumentRestoredFromArchive);
+                SaveDocumentProtocol(documentItem, userId, DocumentActionType.RestoreArchieve);
 
                 // Selects only versions whose data row is gone, i.e. versions whose content was
                 // moved to the archive.
@@ -240,7 +240,7 @@ namespace Nortavex.Business.CRM.Documents
                     throw new InvalidOperationException($"Document is web active: id = {documentId}. Aborting achiving of the document....");
                 }
 
-                SaveDocumentProtocol(documentItem, userId, DocumentActionType.DocumentSentToArchive);
+                SaveDocumentProtocol(documentItem, userId, DocumentActionType.Archieve);
 
                 var localCopyPath = documentItem.GetLocalCopyPath();
                 // The file server copy is written to a local temporary directory that is later

@@ -244,7 +244,7 @@ namespace Nortavex.Business.CRM.Documents
     {
       try
       {
-        var wordDocument = new Document( portal, filePath, AccessMethod.Automation );
+        var wordDocument = new Document( portal, filePath, AccessMethod.Open );
         UnlinkDocumentInfos( wordDocument );
         wordDocument.Close( false );
       }
@@ -281,7 +281,7 @@ namespace Nortavex.Business.CRM.Documents
     {
       try
       {
-        var wordDocument = new Document( portal, filePath, AccessMethod.Automation );
+        var wordDocument = new Document( portal, filePath, AccessMethod.Open );
         LinkDocumentInfos( wordDocument, filePath);
         UnlinkDocumentInfos( wordDocument );
         wordDocument.Close( true );

@@ -40,11 +40,11 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             AccountBalanceReportHelper reportHelper = new AccountBalanceReportHelper(portal);
             // Grouping with ResultingAccounts fills Report_Type and Balance_Total_Saldo, and the
             // two sums below rely on both columns.
-            reportHelper.CalculateGroupedSaldo(balanceTable, AccountBalanceReportType.ResultingAccounts);
+            reportHelper.CalculateGroupedSaldo(balanceTable, AccountBalanceReportType.IncomeStatement);
 
             // The balance sheet and the income statement are both summed from the same loaded
             // table, which is told apart by Report_Type.
-            var balanceSheetSaldo = balanceTable.GetTableRows().Where(r => r.AsInt32(BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Report_Type) == (int)AccountBalanceReportType.Balance).Select(r => r.AsDecimal(BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Balance_Total_Saldo)).Sum();
+            var balanceSheetSaldo = balanceTable.GetTableRows().Where(r => r.AsInt32(BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Report_Type) == (int)AccountBalanceReportType.BalanceSheet).Select(r => r.AsDecimal(BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Balance_Total_Saldo)).Sum();
             var incomeStaementSaldo = balanceTable.GetTableRows().Where(r => r.AsInt32(BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Report_Type) == (int)AccountBalanceReportType.IncomeStatement).Select(r => r.AsDecimal(BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Balance_Total_Saldo)).Sum();
 
             // The comparison is exact decimal equality, so any rounding difference of even 0.01

@@ -116,7 +116,7 @@ WHERE
             AccountBalanceReportHelper accountBalanceReportHelper = new AccountBalanceReportHelper(Portal);
             // CalculateGroupedSaldo adds the report columns, including Report_Type and the
             // Balance_Total values, that the next steps read.
-            accountBalanceReportHelper.CalculateGroupedSaldo(missingAccountsTable, AccountBalanceReportType.ChartOfAccounts);
+            accountBalanceReportHelper.CalculateGroupedSaldo(missingAccountsTable, AccountBalanceReportType.None);
             // Rows of Report_Type 2 get their totals cleared, so total columns show values only on
             // the other rows.
             var notTotalRowsIds = missingAccountsTable.GetTableRows().Where(r => r.AsInt32("Report_Type") == 2).Select(r => r.AsInt64("FinancialAccount_ID")).ToList();

@@ -230,7 +230,7 @@ ORDER BY fd.FinancialDocument_Number DESC";
             var reportHelper = new AccountBalanceReportHelper(portal);
             // This recalculates the grouped balances in place in results[0] before it is returned,
             // so the raw query sums must not be used after this line.
-            reportHelper.CalculateGroupedSaldo(results[0], AccountBalanceReportType.Report);
+            reportHelper.CalculateGroupedSaldo(results[0], AccountBalanceReportType.None);
             
             return (results[0], GetPostingExchangeRates(results[1]));
         }

@@ -136,7 +136,7 @@ AND ( FinancialAccount_Saldo_BC <> 0)"
 
             resultTable.Filters.Add(
                 resultTable.Columns[BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Report_Type].Index,
-                FilterOperator.Equal,
+                FilterOperator.equal,
                 AccountBalanceReportType.IncomeStatement);
             // Filter() applies the filter just added, so GetTableRows returns only the
             // income-statement rows.

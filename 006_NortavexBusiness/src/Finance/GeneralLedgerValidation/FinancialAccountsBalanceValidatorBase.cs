@@ -54,7 +54,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             AccountBalanceReportHelper reportHelper = new AccountBalanceReportHelper(portal);
             // Grouping must run before the loop, since it fills the FinancialAccount_Saldo values
             // that the loop reads for each row.
-            reportHelper.CalculateGroupedSaldo(balanceTable, AccountBalanceReportType.Balance);
+            reportHelper.CalculateGroupedSaldo(balanceTable, AccountBalanceReportType.BalanceSheet);
             
             List<(long financialAccountId, decimal saldo, long currencyId)> nonZeroBalances = new List<(long financialAccountId, decimal saldo, long currencyId)>();
             for(int i=0; i<balanceTable.RowCount; i++)

@@ -66,7 +66,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 // Permission is checked for the whole period from start to end date in the
                 // selected company; without it nothing is transferred.
                 bool difference = ContainerFactory.GetItem<IPostingPeriodPermissionService>().HasPermission(
-                        PostingPeriodPermissions.DocumentTransfer,
+                        PostingPeriodPermissions.GeneralLedger,
                         startDate,
                         endDate,
                         companyId,

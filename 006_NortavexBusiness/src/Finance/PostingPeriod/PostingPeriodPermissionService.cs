@@ -136,8 +136,8 @@ AND BookingLimitationUser_BOID = {Constants.Finance.Objects.PostingPeriodUser.Id
                     ToDate = r.AsDateTime("BookingLimitation_To_Date").Date,
                     Permissions = PostingPeriodPermissions.None
                         | (r.AsBoolean("BookingLimitationUser_GeneralLedger") ? PostingPeriodPermissions.GeneralLedger : 0)
-                        | (r.AsBoolean("BookingLimitationUser_Debtors") ? PostingPeriodPermissions.Sales : 0)
-                        | (r.AsBoolean("BookingLimitationUser_Creditors") ? PostingPeriodPermissions.Purchase : 0)
+                        | (r.AsBoolean("BookingLimitationUser_Debtors") ? PostingPeriodPermissions.Debtors : 0)
+                        | (r.AsBoolean("BookingLimitationUser_Creditors") ? PostingPeriodPermissions.Creditors : 0)
                 }).ToLookup(x => x.UserId);
 
                 var csIds = this.portal.Cache.GetCachedIDs(Constants.Organization.Objects.CompanySite.Id);

@@ -144,11 +144,11 @@ namespace Nortavex.Business.Finance.Processing
             string tguid = null;
             switch (statementData.Type)
             {
-                case PaymentStatementType.BankToCustomerStatement:
+                case PaymentStatementType.Camt053:
                     tguid = Business.Constants.Finance.Objects.AccountStatement.Guid;
                     break;
 
-                case PaymentStatementType.CreditDebitNotification:
+                case PaymentStatementType.Camt054:
                     tguid = Business.Constants.Finance.Objects.CreditDebitStatement.Guid;
                     break;
 
@@ -161,7 +161,7 @@ namespace Nortavex.Business.Finance.Processing
             financialStatement.Properties["FinancialStatement_MessageId"].Value = statementData.Id;
             financialStatement.Properties["FinancialStatement_Date"].Value = statementData.Date;
             financialStatement.Properties["FinancialStatement_Data"].Value = Encoding.UTF8.GetBytes(xml);
-            financialStatement.Properties["FinancialStatement_Status"].Value = FinancialStatementStatus.Pending;
+            financialStatement.Properties["FinancialStatement_Status"].Value = FinancialStatementStatus.Loaded;
             financialStatement.Properties["FinancialStatement_BankAccount_ID"].Value = bankAccount.Id;
             financialStatement.Properties["FinancialStatement_OpeningBalance"].Value = statementData.OpeningBalance;
             financialStatement.Properties["FinancialStatement_ClosingBalance"].Value = statementData.ClosingBalance;
@@ -250,7 +250,7 @@ namespace Nortavex.Business.Finance.Processing
         {
             biFinancialStatementItem.Properties["FinancialStatementItem_NodeOrder"].Value = dataRow.NodeOrder;
             biFinancialStatementItem.Properties["FinancialStatementItem_EndToEndId"].Value = dataRow.UniqId;
-            biFinancialStatementItem.Properties["FinancialStatementItem_Status"].Value = FinancialStatementItemStatus.Pending;
+            biFinancialStatementItem.Properties["FinancialStatementItem_Status"].Value = FinancialStatementItemStatus.Open;
             biFinancialStatementItem.Properties["FinancialStatementItem_Currency_ID"].Value = dataRow.AccountCurrencyId;
             biFinancialStatementItem.Properties["FinancialStatementItem_Transaction_Currency_ID"].Value = dataRow.TransactionCurrencyId;
             biFinancialStatementItem.Properties["FinancialStatementItem_Transaction_CurrencyRate"].Value = dataRow.ExchangeRate;

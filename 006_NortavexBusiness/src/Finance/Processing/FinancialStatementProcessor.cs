@@ -30,7 +30,7 @@ namespace Nortavex.Business.Finance.Processing
             var result = new FinancialStatementProcessingResult(statementUniqueId);
             // Only rows still in Imported status are handled, so rerunning on a statement skips
             // rows already processed.
-            var rows = Loader.LoadStatementRows(statementUniqueId.Id).Where(i => i.Status == FinancialStatementItemStatus.Imported).ToList();
+            var rows = Loader.LoadStatementRows(statementUniqueId.Id).Where(i => i.Status == FinancialStatementItemStatus.Open).ToList();
 
             if (rows.Any())
             {

@@ -530,9 +530,9 @@ AND {20}",
 
             // These three statuses are the open ones, the same set that
             // GetUnconfirmedPaymentOrderLineIds treats as unconfirmed.
-            var statuses = items.Where(i => i.Status == PaymentOrderItemStatus.DispatchPlanned
-                || i.Status == PaymentOrderItemStatus.Created
-                || i.Status == PaymentOrderItemStatus.Submitted).ToList();
+            var statuses = items.Where(i => i.Status == PaymentOrderItemStatus.Processing
+                || i.Status == PaymentOrderItemStatus.Processing
+                || i.Status == PaymentOrderItemStatus.Processing).ToList();
 
             // More than one open item for the same document is an error, not a choice, because the
             // caller could not tell which payment the bank booked.
@@ -621,9 +621,9 @@ AND {20}",
         {
             var statuses = new List<PaymentOrderItemStatus>()
             {
-                PaymentOrderItemStatus.DispatchPlanned,
-                PaymentOrderItemStatus.Created,
-                PaymentOrderItemStatus.Submitted
+                PaymentOrderItemStatus.Processing,
+                PaymentOrderItemStatus.Processing,
+                PaymentOrderItemStatus.Processing
             };
             return GetPaymentOrderLineIdsWithStatus(paymentOrderId, statuses);
         }
@@ -635,8 +635,8 @@ AND {20}",
         {
             var statuses = new List<PaymentOrderItemStatus>()
             {
-                PaymentOrderItemStatus.Accepted,
-                PaymentOrderItemStatus.ConsumedArchived
+                PaymentOrderItemStatus.SuccessfulAndConfirmed,
+                PaymentOrderItemStatus.SuccessfulAndConfirmed
             };
             return GetPaymentOrderLineIdsWithStatus(paymentOrderId, statuses);
         }

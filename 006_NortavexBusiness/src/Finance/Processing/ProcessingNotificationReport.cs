@@ -94,7 +94,7 @@ namespace Nortavex.Business.Finance.Processing
 		{
 			// Failures are reported before any type-specific formatting, so a failed relation or
 			// create command shows the error and not the created link.
-			if (commandResult.Status == CommandStatus.Failed)
+			if (commandResult.Status == CommandStatus.Fail)
 			{
 				var failedText = new LocalizableMessage(null, "<color=red>Failed [{command}]: [{message}]</color>");
 				failedText.SetString("command", commandResult.Command.GetType().Name);

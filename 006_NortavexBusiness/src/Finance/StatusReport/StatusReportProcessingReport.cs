@@ -154,7 +154,7 @@ namespace Nortavex.Business.Finance.StatusReport
         {
             // Failures are always shown in red with the command type name, whatever the map says
             // for that type.
-            if(commandResult.Status == Processing.CommandHandlers.CommandStatus.Failed)
+            if(commandResult.Status == Processing.CommandHandlers.CommandStatus.Fail)
             {
                 var m = new LocalizableMessage(null, "<color=red>Failed [{command}]: [{message}]</color>");
                 m.SetString("command", commandResult.Command.GetType().Name);

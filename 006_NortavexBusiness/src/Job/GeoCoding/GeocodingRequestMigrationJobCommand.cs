@@ -80,7 +80,7 @@ namespace Nortavex.Business.Job.GeoCoding
                dbScript.AutomaticCacheUpdate = false;
                foreach (var address in addresses.Take(batch))
                {
-                  geocodingService.EnqueueGeocodingRequest(dbScript, address, GeocodingServicePriority.Background);
+                  geocodingService.EnqueueGeocodingRequest(dbScript, address, GeocodingServicePriority.Migration);
                }
 
                dbScript.Execute();

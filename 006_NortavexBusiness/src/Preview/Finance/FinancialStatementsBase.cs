@@ -77,7 +77,7 @@ namespace Nortavex.Business.Preview.Finance
             string legalSearchResultSQL = $@"SELECT FinancialStatement_ID, FinancialStatement_BOID, FinancialStatement_MessageId
 FROM terpFinancialStatements
 WHERE FinancialStatement_ID IN ({string.Join(", ", tgSearchResult.GetSelectedIDs())})
-AND FinancialStatement_Status <> {(int)FinancialStatementStatus.MessageProcessed}";
+AND FinancialStatement_Status <> {(int)FinancialStatementStatus.Closed}";
 
             var unprocessed = Portal.GetTableNoCacheUpdate(legalSearchResultSQL)
                 .GetTableRows().Select(r => (
@@ -206,7 +206,7 @@ AND FinancialStatement_Status <> {(int)FinancialStatementStatus.MessageProcessed
                 var statementStatus = tgSearchResult.InnerTable.GetValueAsInt32(eOnShowPopupMenu.RowIndex, "FinancialStatement_Status");
                 // Matching is offered only for statements not yet processed, matching the status
                 // filter in the selection query.
-                if (statementStatus != (int)FinancialStatementStatus.MessageProcessed) 
+                if (statementStatus != (int)FinancialStatementStatus.Closed) 
                     eOnShowPopupMenu.MenuBar.AddAtPosition(runAutomaticMatching, 0);
             }
         }

@@ -155,7 +155,7 @@ ORDER BY ItemWorkCalendar_DateStart DESC");
             var projectPriceGroupId = tables[ProjectsTable].GetValueAsInt64(0, "Project_PrizeGroup_Dimension_ID");
             result.ProjectPriceGroupNumber = projectPriceGroupId != 0 ? Convert.ToInt32(portal.Cache.GetItemTextShort(projectPriceGroupId)) : (int)default(PriceGroupNumber);
 
-            result.Prices = LoadPrices(tables[PersonnelProductsTable], ServicePriceType.Personnel)
+            result.Prices = LoadPrices(tables[PersonnelProductsTable], ServicePriceType.Employee)
                 .Concat(LoadPrices(tables[TeamProductsTable], ServicePriceType.Team));
 
             result.PricePerProductUnits = tables[PricePerUnitsTable].GetValueAsInt32(0, "ProductVariantPrize_SalesPrizeDimension");

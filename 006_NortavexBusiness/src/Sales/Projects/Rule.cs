@@ -94,7 +94,7 @@ namespace Nortavex.Business.Sales.Projects
 
             // A product is required for fixed amounts and for the maximum aggregation, the two
             // cases where HideControls keeps the product controls enabled.
-            if (CalculationType == CalcTypes.Fixed || (CalculationType == CalcTypes.Effective && (Properties["ProjectInvoicingRuleItem_ServiceGrouping_Dimension_ID"].ValueAsInt64 == Constants.Sales.Dimensions.ServiceAggregationMaximum.Id)))
+            if (CalculationType == CalcTypes.FixedCosts || (CalculationType == CalcTypes.Effective && (Properties["ProjectInvoicingRuleItem_ServiceGrouping_Dimension_ID"].ValueAsInt64 == Constants.Sales.Dimensions.ServiceAggregationMaximum.Id)))
             {
                 if (Properties["ProjectInvoicingRuleItem_Product_ID"].ValueAsInt64 == 0)
                 {
@@ -104,7 +104,7 @@ namespace Nortavex.Business.Sales.Projects
 
             // A fixed rule with amount zero is rejected, so a fixed invoice line never carries a
             // zero amount.
-            if (CalculationType == CalcTypes.Fixed && Convert.ToDecimal(Properties["ProjectInvoicingRuleItem_Amount"].Value) == 0)
+            if (CalculationType == CalcTypes.FixedCosts && Convert.ToDecimal(Properties["ProjectInvoicingRuleItem_Amount"].Value) == 0)
             {
                 throw new BW2CancelledException("ProjectInvoicingAmountNotSettled");
             }
@@ -119,7 +119,7 @@ namespace Nortavex.Business.Sales.Projects
             // fit the calculation type.
             if (!ReadOnly)
             {
-                if (CalculationType == CalcTypes.Fixed)
+                if (CalculationType == CalcTypes.FixedCosts)
                 {
                     Properties["ProjectInvoicingRuleItem_ServiceGrouping_Dimension_ID"].Value = null;
                     Properties["ProjectInvoicingRuleItem_ServiceGrouping_Dimension_ID"].ReadOnly = true;
@@ -263,7 +263,7 @@ AND Service_ProjectTask_ID = {0}", m_ProjectTaskID);
 
 		protected virtual ICalculation GetCalculationObject()
 		{
-            if (CalculationType == CalcTypes.Fixed)
+            if (CalculationType == CalcTypes.FixedCosts)
             {
                 return new FixedCostCalculation(Convert.ToDecimal(Properties["ProjectInvoicingRuleItem_Amount"].Value), Convert.ToInt64(Properties["ProjectInvoicingRuleItem_Product_ID"].Value), Convert.ToInt64(Properties["ProjectInvoicingRuleItem_ProductVariant_ID"].Value));
             }

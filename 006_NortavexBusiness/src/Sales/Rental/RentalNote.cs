@@ -1398,7 +1398,7 @@ WHERE RentalDocument_ID = {0}",
 
 			IReadOnlyList<RentalInvoicingItem> invoicingItems = invoicingStrategy.GetInvoiceItems();
 
-			Properties["RentalDocument_Quantity"].Value = (invoicingItems.SingleOrDefault(x => x.ItemType == RentalInvoicingItem.ItemTypeFlags.PerTimeUnit))?.Quantity ?? decimal.Zero;
+			Properties["RentalDocument_Quantity"].Value = (invoicingItems.SingleOrDefault(x => x.ItemType == RentalInvoicingItemTypes.Rent))?.Quantity ?? decimal.Zero;
 		}
 
 		/// <summary>
@@ -1420,7 +1420,7 @@ WHERE RentalDocument_ID = {0}",
 			List<RentalNoteItem> newRentalNoteItemsWithId = newRentalNoteItems.Where(x => x.Id != 0).ToList();
 			List<RentalNoteItem> rentalNoteItemsToDelete = rentalNoteItems
 				.Where(x => !newRentalNoteItems.Any(y => y.ProductVariantId == x.ProductVariantId))
-				.Where(x => ToInvoicingItem(x).ItemType != RentalInvoicingItem.ItemTypeFlags.Invalid)
+				.Where(x => ToInvoicingItem(x).ItemType != RentalInvoicingItemTypes.None)
 				.ToList();
 
 			if(newRentalNoteItemsWithoutId.Any())
@@ -1603,12 +1603,12 @@ ID);
 
 			switch(item.ItemType)
 			{
-				case RentalInvoicingItem.ItemTypeFlags.PerTimeUnit:
+				case RentalInvoicingItemTypes.Rent:
 					rentalNoteItem.ProductId = ProductId;
 					rentalNoteItem.ProductVariantId = ProductVariantId;
 					break;
 
-				case RentalInvoicingItem.ItemTypeFlags.Provision:
+				case RentalInvoicingItemTypes.Provision:
 					rentalNoteItem.ProductId = ProvisionProductId;
 					rentalNoteItem.ProductVariantId = ProvisionProductVariantId;
 					if(!rentalNoteItem.Price.HasValue)
@@ -1628,17 +1628,17 @@ ID);
 					}
 					break;
 
-				case RentalInvoicingItem.ItemTypeFlags.Transport:
+				case RentalInvoicingItemTypes.Transportation:
 					rentalNoteItem.ProductId = TransportProductId;
 					rentalNoteItem.ProductVariantId = TransportProductVariantId;
 					break;
 
-				case RentalInvoicingItem.ItemTypeFlags.TransportFlatRate:
+				case RentalInvoicingItemTypes.TransportationFlatRate:
 					rentalNoteItem.ProductId = TransportFlatRateProductId;
 					rentalNoteItem.ProductVariantId = TransportFlatRateProductVariantId;
 					break;
 
-				case RentalInvoicingItem.ItemTypeFlags.Fuel:
+				case RentalInvoicingItemTypes.FuelRefill:
 					rentalNoteItem.ProductId = FuelProductId;
 					rentalNoteItem.ProductVariantId = FuelProductVariantId;
 					break;
@@ -1655,7 +1655,7 @@ ID);
 			{
 				var invoicingItem = ToInvoicingItem(rentalNoteItem);
 
-				if(invoicingItem.ItemType != RentalInvoicingItem.ItemTypeFlags.Invalid)
+				if(invoicingItem.ItemType != RentalInvoicingItemTypes.None)
 					invoicingItems.Add(invoicingItem);
 			}
 
@@ -1673,23 +1673,23 @@ ID);
 
 			if(item.ProductVariantId == ProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.PerTimeUnit;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.Rent;
 			}
 			else if(item.ProductVariantId == ProvisionProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.Provision;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.Provision;
 			}
 			else if(item.ProductVariantId == TransportProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.Transport;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.Transportation;
 			}
 			else if(item.ProductVariantId == TransportFlatRateProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.TransportFlatRate;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.TransportationFlatRate;
 			}
 			else if(item.ProductVariantId == FuelProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.Fuel;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.FuelRefill;
 			}
 
 			invoicingItem.Quantity = item.Quantity;

@@ -6,6 +6,11 @@ namespace Nortavex.Business.Finance.Processing
         /// Chooses between booking charges collectively and booking them per transaction.
         /// </summary>
         CollectiveTransaction,
-        SingleTransation
+        SingleTransation,
+
+        /// <summary>
+        /// Charges are not booked: the statement import skips charge lines.
+        /// </summary>
+        None
     }
 }

@@ -209,7 +209,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
 				// setting would not match.
 				salutationPlaceholder = WebUtility.HtmlEncode(salutationPlaceholder);
 				var emailBase = (Email)bi;
-				var salutation = emailBase.GetLetterSalutation(generationState.AccountId, generationState.AccountContactId, !emailBase.IsActivityFromTeamEmailAddress(), SalutationType.LetterFormalCommon, template.LanguageID);
+				var salutation = emailBase.GetLetterSalutation(generationState.AccountId, generationState.AccountContactId, !emailBase.IsActivityFromTeamEmailAddress(), SalutationType.Letter, template.LanguageID);
 				text = text.Replace(salutationPlaceholder, salutation);
 			}
 			bi.Properties["Activity_Remarks"].Value = text;

@@ -79,7 +79,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
             {
                 // The salutation is built from the account and contact of the generation state, in
                 // the template language.
-                string salutation = biSms.GetLetterSalutation(generationState.AccountId, generationState.AccountContactId, true, Nortavex.Business.Common.SalutationType.Normal, template.LanguageID);
+                string salutation = biSms.GetLetterSalutation(generationState.AccountId, generationState.AccountContactId, true, Nortavex.Business.Common.SalutationType.Email, template.LanguageID);
 
                 text = text.Replace(salutationVariable, salutation);
             }

@@ -99,7 +99,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
         {
             switch (role)
             {
-                case CalendarInvitationParticipantRole.Attendee:
+                case CalendarInvitationParticipantRole.RequiredParticipant:
                     return "REQ-PARTICIPANT";
                 case CalendarInvitationParticipantRole.OptionalParticipant:
                     return "OPT-PARTICIPANT";

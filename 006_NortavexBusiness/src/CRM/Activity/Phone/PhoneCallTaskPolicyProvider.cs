@@ -42,7 +42,7 @@ namespace Nortavex.Business.CRM.Activity.Phone
 			if (!Constants.Activities.Registry.CreateTaskForMissedCall.Value) return new PhoneCallTaskPolicy.DoNotCreateTaskPolicy(events);
 
 			// Any connected event in the group means the call was answered, so no task is created.
-			if (events.Any(x => x.EventType == PhoneCallEventType.DialState_Connected)) return new PhoneCallTaskPolicy.DoNotCreateTaskPolicy(events);
+			if (events.Any(x => x.EventType == PhoneCallEventType.Taken)) return new PhoneCallTaskPolicy.DoNotCreateTaskPolicy(events);
 			// The earliest event of the group supplies the caller number, date and user for the
 			// task.
 			return new PhoneCallTaskPolicy.CreateTaskPolicy(events, events.OrderBy(x => x.Date).First());

@@ -138,7 +138,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                 // this, the next save would fail the check in OnBeforeSave.
                 if (!sender.ValueAsBoolean)
                 {
-                    Properties["Project_CampaignSubscriptionType"].ManagedValue = (int)CampaignSubscriptionType.None;
+                    Properties["Project_CampaignSubscriptionType"].ManagedValue = (int)CampaignSubscriptionType.NoOptIn;
                 }
                 // Refreshes the read-only state, because the subscription type is only editable
                 // while IsNewsletter is true.
@@ -168,7 +168,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
             // valid on a newsletter campaign.
             if (!IsNewsletter)
             {
-                if (this.CampaignSubscriptionType != CampaignSubscriptionType.None)
+                if (this.CampaignSubscriptionType != CampaignSubscriptionType.NoOptIn)
                 {
                     throw new BW2CancelledException($"Subscription type {this.CampaignSubscriptionType} requires active {"IsNewsletter"}");
                 }

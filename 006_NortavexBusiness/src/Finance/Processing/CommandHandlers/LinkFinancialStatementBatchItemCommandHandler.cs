@@ -44,17 +44,17 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
                 var biStatus = biStatementItem.Properties["FinancialStatementItem_Status"];
                 // The link value is already set when the status check fails, but the throw means
                 // the item is never saved with it.
-                if(biStatus.ValueAsInt32 != (int)Business.Finance.Processing.FinancialStatementItemStatus.New)
+                if(biStatus.ValueAsInt32 != (int)Business.Finance.Processing.FinancialStatementItemStatus.Open)
                 {
                     throw new InvalidOperationException($"Financial statement item [{biStatementItem.ID}] has a wrong status."+
-                                                                        $" Expected [{Business.Finance.Processing.FinancialStatementItemStatus.New}]");
+                                                                        $" Expected [{Business.Finance.Processing.FinancialStatementItemStatus.Open}]");
                 }
             
                 // A statement in reconcile processing marks the item Linked; any other statement
                 // status marks it Compared.
                 biStatus.ManagedValue = command.RelatedFinancialStatementStatus 
-                                            == Business.Finance.Processing.FinancialStatementStatus.ReconcileProcessing ? Business.Finance.Processing.FinancialStatementItemStatus.Linked 
-                                            : Business.Finance.Processing.FinancialStatementItemStatus.Compared;
+                                            == Business.Finance.Processing.FinancialStatementStatus.InProcessing ? Business.Finance.Processing.FinancialStatementItemStatus.Linked 
+                                            : Business.Finance.Processing.FinancialStatementItemStatus.ReferenceFound;
                 
                 biStatementItem.SaveAndCloseToDBScript(context.DbScript);
             }

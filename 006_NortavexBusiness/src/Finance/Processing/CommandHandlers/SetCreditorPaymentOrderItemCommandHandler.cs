@@ -42,7 +42,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
                     var status = (PaymentOrderItemStatus)(paymentOrderItem.Properties["PurchasePaymentOrderItem_Status"].ValueAsInt32);
                     // Completed and Rejected are final, so a second confirmation throws instead of
                     // overwriting the earlier result.
-                    if (status == PaymentOrderItemStatus.Completed || status == PaymentOrderItemStatus.Rejected)
+                    if (status == PaymentOrderItemStatus.SuccessfulAndConfirmed || status == PaymentOrderItemStatus.FailedAndConfirmed)
                     {
                         throw new InvalidOperationException($"Cannot confirm payment order item, it is already confirmed");
                     }

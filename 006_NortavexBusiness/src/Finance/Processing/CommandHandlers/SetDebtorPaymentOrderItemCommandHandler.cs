@@ -39,7 +39,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
                 {
                     var status = (PaymentOrderItemStatus)(paymentOrderItem.Properties["SalesPaymentOrderItem_Status"].ValueAsInt32);
                     // Completed and Rejected are final and cannot be confirmed again.
-                    if (status == PaymentOrderItemStatus.Completed || status == PaymentOrderItemStatus.Rejected)
+                    if (status == PaymentOrderItemStatus.SuccessfulAndConfirmed || status == PaymentOrderItemStatus.FailedAndConfirmed)
                     {
                         throw new InvalidOperationException($"Cannot confirm payment order item, it is already confirmed");
                     }

@@ -49,7 +49,7 @@ WHERE FinancialStatement_ID = {financialStatementId}";
 				.Select(r => (FinancialStatementStatus)Convert.ToInt32(r["FinancialStatement_Status"]))
 				.Single();
 			if (statementRows == FinancialStatementStatus.Closed)
-				return FinancialStatementItemStatus.Confirmed;
+				return FinancialStatementItemStatus.Linked;
 			return FinancialStatementItemStatus.Linked;
 		}
 	}

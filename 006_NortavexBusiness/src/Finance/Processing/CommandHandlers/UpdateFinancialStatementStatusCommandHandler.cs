@@ -53,19 +53,19 @@ WHERE FinancialStatementItem_FinancialStatement_ID = {financialStatementId}";
 
             // A statement with no lines counts as fully linked.
             if (!itemStatuses.Any())
-                return FinancialStatementStatus.All;
+                return FinancialStatementStatus.Closed;
 
             int allItems = itemStatuses.Count();
             int linkedItemsCount = itemStatuses.Where(itemStatus => itemStatus == FinancialStatementItemStatus.Linked).Count();
 
             // Example: 3 linked of 3 gives All, 1 of 3 gives Partially, 0 of 3 gives None.
             if (linkedItemsCount == allItems)
-                return FinancialStatementStatus.All;
+                return FinancialStatementStatus.Closed;
 
             if (linkedItemsCount > 0)
-                return FinancialStatementStatus.Partially;
+                return FinancialStatementStatus.InProcessing;
 
-            return FinancialStatementStatus.None;
+            return FinancialStatementStatus.Loaded;
         }
 
     }

@@ -440,7 +440,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 		{
 			// Only CRDT transactions get the credit menus. Every other transaction type falls back
 			// to the debit menus.
-			if (FinancialStatementItem.TransactionType == BankTransactionType.CRDT)
+			if (FinancialStatementItem.TransactionType == BankTransactionType.Credit)
 			{
 				transactionAddBuilderMenus = new CreditTransactionAddBuilderMenus(this, loader, FinancialStatementItem, AccountId);
 			}
@@ -568,7 +568,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 				var executor = new Executor(Portal, true);
 
 				var errors = executor.ExecuteCommands(commands)
-				                     .Where(r => r.Status == CommandStatus.Failed)
+				                     .Where(r => r.Status == CommandStatus.Fail)
 				                     .ToList();
 
 				// The statement status is updated even if some commands failed, because successful

@@ -335,7 +335,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
                     ReplaceTable = ht,
                     Message = msg,
                     Title = "BW2ItemDeleteTitle"
-                }) == OkCancelResult.OK)
+                }) == OkCancelResult.Ok)
                 {
                     portal.DeleteItem(SelectedItem.Id, SelectedItem.Boid);
 

@@ -20,7 +20,7 @@ namespace Nortavex.Business.Products.ServicePriceCalculator.Rules
         {
 	        // Zero prices count as unset. The query is not materialized, so Any and Aggregate each
 	        // enumerate it.
-	        var prices = source.Prices.Where(x => x.PriceType == ServicePriceType.PersonnelPrice && x.Price != Decimal.Zero && x.GroupNumber == priceGroupNumber);
+	        var prices = source.Prices.Where(x => x.PriceType == ServicePriceType.Employee && x.Price != Decimal.Zero && x.GroupNumber == priceGroupNumber);
 
 			if (!prices.Any())
 			{

@@ -20,7 +20,7 @@ namespace Nortavex.Business.Products.ServicePriceCalculator.Rules
 	    {
 		    // Zero prices count as unset and never win the minimum. The query is materialized so
 		    // that it is enumerated only once.
-		    var prices = source.Prices.Where(x => x.PriceType == ServicePriceType.TeamPrice && x.Price != Decimal.Zero && x.GroupNumber == priceGroupNumber).ToArray();
+		    var prices = source.Prices.Where(x => x.PriceType == ServicePriceType.Team && x.Price != Decimal.Zero && x.GroupNumber == priceGroupNumber).ToArray();
 
 			if (!prices.Any())
 			{

@@ -9,7 +9,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
         /// subscriber. A boid in several groups gets the first match, and any boid outside these
         /// throws ArgumentException.
         /// </summary>
-        public static CampaignTargetType ConvertRelatedItemToCampaignTargetType(long boid)
+        public static CampaignTargetType ConvertRelatedItemToCampaignTargetType(this long boid)
         {
             if (Constants.Accounts.Groups.Accounts.IsMember(boid))
             {

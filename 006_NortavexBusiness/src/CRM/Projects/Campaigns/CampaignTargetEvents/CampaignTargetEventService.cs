@@ -48,7 +48,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetEvents
         private void AddCommand(Database.DBScript dbs, CampaignTargetEventSource source, CampaignSubscriptionChange subscriptionChange)
         {
             // Targets with no subscription type get no e-mail job at all.
-            if (source.SubscriptionType == CampaignSubscriptionType.None) return;
+            if (source.SubscriptionType == CampaignSubscriptionType.NoOptIn) return;
 
             var command = new QueueCampaignTargetMessageCommand
             {
