@@ -291,6 +291,17 @@ namespace Nortavex.Business
                 Dimensions.EmailStatusSentCompleted.Id
             };
             /// <summary>
+            /// Property names of activities, as the tables name their columns.
+            /// </summary>
+            public static class Fields
+            {
+                public const string Activity_DateStart = "Activity_DateStart";
+                public const string Activity_DateEnd = "Activity_DateEnd";
+                public const string Activity_AssignedTo_Personnel_ID = "Activity_AssignedTo_Personnel_ID";
+                public const string Activity_AssignedTo_Team_ID = "Activity_AssignedTo_Team_ID";
+            }
+
+            /// <summary>
             /// The string fields below are only identifiers; each resolves to an id on first use of
             /// its Id.
             /// </summary>
@@ -738,6 +749,52 @@ namespace Nortavex.Business
         /// </summary>
         public static class Sales
         {
+            /// <summary>
+            /// Property names of the sales target objects, as the tables name their columns.
+            /// </summary>
+            public static class Fields
+            {
+                public static class SalesTarget
+                {
+                    public const string SalesTarget_Name = "SalesTarget_Name";
+                    public const string SalesTarget_Company_ID = "SalesTarget_Company_ID";
+                    public const string SalesTarget_DateFrom = "SalesTarget_DateFrom";
+                    public const string SalesTarget_DateTo = "SalesTarget_DateTo";
+                    public const string SalesTarget_Status_Dimension_ID = "SalesTarget_Status_Dimension_ID";
+                    public const string SalesTargetItem_ID = "SalesTargetItem_ID";
+                    public const string Filter_DateFrom = "Filter_DateFrom";
+                    public const string Filter_DateTo = "Filter_DateTo";
+                    public const string Filter_Personnel_ID = "Filter_Personnel_ID";
+                    public const string Runtime_AggregateByEmployee = "Runtime_AggregateByEmployee";
+                    public const string Runtime_Currency_ID = "Runtime_Currency_ID";
+                    public const string Runtime_DateFrom = "Runtime_DateFrom";
+                    public const string Runtime_DateTo = "Runtime_DateTo";
+                }
+
+                public static class SalesTargetItem
+                {
+                    public const string SalesTargetItem_Status_Dimension_ID = "SalesTargetItem_Status_Dimension_ID";
+                }
+
+                public static class SalesTargetItemPersonnel
+                {
+                    public const string SalesTargetItemPersonnel_SalesTargetItem_ID = "SalesTargetItemPersonnel_SalesTargetItem_ID";
+                    public const string SalesTargetItemPersonnel_AmountJanCC = "SalesTargetItemPersonnel_AmountJanCC";
+                    public const string SalesTargetItemPersonnel_AmountFebCC = "SalesTargetItemPersonnel_AmountFebCC";
+                    public const string SalesTargetItemPersonnel_AmountMarCC = "SalesTargetItemPersonnel_AmountMarCC";
+                    public const string SalesTargetItemPersonnel_AmountAprCC = "SalesTargetItemPersonnel_AmountAprCC";
+                    public const string SalesTargetItemPersonnel_AmountMayCC = "SalesTargetItemPersonnel_AmountMayCC";
+                    public const string SalesTargetItemPersonnel_AmountJunCC = "SalesTargetItemPersonnel_AmountJunCC";
+                    public const string SalesTargetItemPersonnel_AmountJulCC = "SalesTargetItemPersonnel_AmountJulCC";
+                    public const string SalesTargetItemPersonnel_AmountAugCC = "SalesTargetItemPersonnel_AmountAugCC";
+                    public const string SalesTargetItemPersonnel_AmountSepCC = "SalesTargetItemPersonnel_AmountSepCC";
+                    public const string SalesTargetItemPersonnel_AmountOctCC = "SalesTargetItemPersonnel_AmountOctCC";
+                    public const string SalesTargetItemPersonnel_AmountNovCC = "SalesTargetItemPersonnel_AmountNovCC";
+                    public const string SalesTargetItemPersonnel_AmountDecCC = "SalesTargetItemPersonnel_AmountDecCC";
+                    public const string SalesTargetItemPersonnel_AmountTotalCC = "SalesTargetItemPersonnel_AmountTotalCC";
+                }
+            }
+
             public static class Objects
             {
                 public static readonly Nortavex.Business.Constants.Info Contract = new Nortavex.Business.Constants.Info("e90fcafb-d9c3-4dd9-b7ba-af73799dece6");
@@ -1164,6 +1221,37 @@ namespace Nortavex.Business
             /// </summary>
             public static class Fields
             {
+                public const string Case_ID = "Case_ID";
+                public const string Case_BOID = "Case_BOID";
+                public const string Case_Number = "Case_Number";
+                public const string Case_Subject = "Case_Subject";
+                public const string Case_ReportedDate = "Case_ReportedDate";
+                public const string Case_AccountContact_ID = "Case_AccountContact_ID";
+                public const string Case_AssignedTo_Personnel_ID = "Case_AssignedTo_Personnel_ID";
+                public const string Case_Project_ID = "Case_Project_ID";
+                public const string Case_Status_Dimension_ID = "Case_Status_Dimension_ID";
+                public const string Case_Priority_Dimension_ID = "Case_Priority_Dimension_ID";
+                public const string Case_Flag_Dimension_ID = "Case_Flag_Dimension_ID";
+                public const string Case_DeliveryNote_SalesDocument_ID = "Case_DeliveryNote_SalesDocument_ID";
+                public const string SalesDocumentItem_ID = "SalesDocumentItem_ID";
+                public const string SalesDocumentItem_BOID = "SalesDocumentItem_BOID";
+                public const string SalesDocumentItem_SalesDocument_ID = "SalesDocumentItem_SalesDocument_ID";
+                public const string SalesDocumentItem_PositionNumber = "SalesDocumentItem_PositionNumber";
+                public const string SalesDocumentItem_NodeOrder = "SalesDocumentItem_NodeOrder";
+                public const string SalesDocumentItem_Product_ID = "SalesDocumentItem_Product_ID";
+                public const string SalesDocumentItem_ProductVariant_ID = "SalesDocumentItem_ProductVariant_ID";
+                public const string SalesDocumentItem_Name = "SalesDocumentItem_Name";
+                public const string SalesDocumentItem_Name2 = "SalesDocumentItem_Name2";
+                public const string SalesDocumentItem_DisplayName = "SalesDocumentItem_DisplayName";
+                public const string SalesDocumentItem_Description = "SalesDocumentItem_Description";
+                public const string SalesDocumentItem_Quantity = "SalesDocumentItem_Quantity";
+                public const string SalesDocumentItem_Unit_ID = "SalesDocumentItem_Unit_ID";
+                public const string SalesDocumentItem_Prize = "SalesDocumentItem_Prize";
+                public const string SalesDocumentItem_Amount = "SalesDocumentItem_Amount";
+                public const string SalesDocumentItem_IncludeInSum = "SalesDocumentItem_IncludeInSum";
+                public const string SalesDocumentItem_Priority_Dimension_ID = "SalesDocumentItem_Priority_Dimension_ID";
+                public const string SalesDocumentItem_Flag_Dimension_ID = "SalesDocumentItem_Flag_Dimension_ID";
+
                 public static class MaintenanceObjectSalesItem
                 {
                     public const string MaintenanceObject_ID = "MaintenanceObjectSalesItem_MaintenanceObject_ID";
