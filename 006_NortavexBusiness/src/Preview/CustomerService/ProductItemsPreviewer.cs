@@ -56,14 +56,14 @@ namespace Nortavex.Business.Preview.CustomerService
             // The priority and flag columns show pictures and are fixed at 27 pixels, because
             // MinWidth equals MaxWidth.
             List<ViewColumnInfo> columns = new List<ViewColumnInfo> {
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.SalesDocumentItem_Priority_Dimension_ID, CaptionPictureName = Constants.Preview.Images.TableColumnHeaderPriority, CacheFormatInfo = DisplayFormat.Types.Info.PictureName, MinWidth = 27, MaxWidth = 27},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.SalesDocumentItem_Flag_Dimension_ID, CaptionPictureName = Constants.Preview.Images.TableColumnHeaderFlag, CacheFormatInfo = DisplayFormat.Types.Info.PictureName, MinWidth = 27, MaxWidth = 27},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.SalesDocumentItem_PositionNumber, CaptionKey = Constants.CustomerServices.Objects.PositionShort.Key, DisplayFormat = new DisplayFormatInfo{ FormatTypeName = DisplayFormat.Types.Info.Numeric, FormatString = DisplayFormat.NumberFormat }},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.SalesDocumentItem_Product_ID, CaptionKey = "CustomerProductCode", CacheFormatInfo = Constants.CacheFormats.Short},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.SalesDocumentItem_ProductVariant_ID, CaptionKey = "CustomerProductVariantCode", CacheFormatInfo = Constants.CacheFormats.Short},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.SalesDocumentItem_Name, CaptionKey =  Constants.Common.Fields.Templates.Text},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.SalesDocumentItem_Quantity, CaptionKey = Constants.Common.Fields.Templates.Quantity, DisplayFormat = new DisplayFormatInfo{ FormatTypeName = DisplayFormat.Types.Info.Numeric, FormatString = DisplayFormat.CurrencyFormat}},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.SalesDocumentItem_Unit_ID, CaptionKey = Constants.Common.Fields.Templates.Unit_ID, CacheFormatInfo = Constants.CacheFormats.Medium},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_Priority_Dimension_ID, CaptionPictureName = Constants.Preview.Images.TableColumnHeaderPriority, CacheFormatInfo = DisplayFormat.Types.Info.PictureName, MinWidth = 27, MaxWidth = 27},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_Flag_Dimension_ID, CaptionPictureName = Constants.Preview.Images.TableColumnHeaderFlag, CacheFormatInfo = DisplayFormat.Types.Info.PictureName, MinWidth = 27, MaxWidth = 27},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_PositionNumber, CaptionKey = Constants.CustomerServices.Objects.PositionShort.Key, DisplayFormat = new DisplayFormatInfo{ FormatTypeName = DisplayFormat.Types.Info.Numeric, FormatString = DisplayFormat.NumberFormat }},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_Product_ID, CaptionKey = "CustomerProductCode", CacheFormatInfo = Constants.CacheFormats.Short},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_ProductVariant_ID, CaptionKey = "CustomerProductVariantCode", CacheFormatInfo = Constants.CacheFormats.Short},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_Name, CaptionKey =  Constants.Common.Fields.Templates.Text},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_Quantity, CaptionKey = Constants.Common.Fields.Templates.Quantity, DisplayFormat = new DisplayFormatInfo{ FormatTypeName = DisplayFormat.Types.Info.Numeric, FormatString = DisplayFormat.CurrencyFormat}},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_Unit_ID, CaptionKey = Constants.Common.Fields.Templates.Unit_ID, CacheFormatInfo = Constants.CacheFormats.Medium},
                                 new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_Prize, CaptionKey = "*Prize", DisplayFormat = new DisplayFormatInfo{ FormatTypeName = DisplayFormat.Types.Info.Numeric, FormatString = DisplayFormat.CurrencyFormat }},
                                 new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.SalesDocumentItem_Amount, CaptionKey = "Amount", DisplayFormat = new DisplayFormatInfo{ FormatTypeName = DisplayFormat.Types.Info.Numeric, FormatString = DisplayFormat.CurrencyFormat }},
                             };
@@ -108,36 +108,36 @@ namespace Nortavex.Business.Preview.CustomerService
                    {
                        SelectSQLSection = $@"
 SELECT TOP (@TopItemCount)
-      [{CustomerServices.Fields.SalesDocumentItem_ID}]
-    , [{CustomerServices.Fields.SalesDocumentItem_BOID}]
-    , [{CustomerServices.Fields.SalesDocumentItem_Priority_Dimension_ID}]
-    , [{CustomerServices.Fields.SalesDocumentItem_Flag_Dimension_ID}]
-    , ROW_NUMBER() OVER (ORDER BY [{CustomerServices.Fields.SalesDocumentItem_NodeOrder}]) AS [{CustomerServices.Fields.SalesDocumentItem_PositionNumber}]
-    , [{CustomerServices.Fields.SalesDocumentItem_Product_ID}]
-    , [{CustomerServices.Fields.SalesDocumentItem_ProductVariant_ID}]
-    , [{CustomerServices.Fields.SalesDocumentItem_Name}]
-    , [{CustomerServices.Fields.SalesDocumentItem_Quantity}]
-    , [{CustomerServices.Fields.SalesDocumentItem_Unit_ID}]
-    , [{CustomerServices.Fields.SalesDocumentItem_Prize}]
-    , [{CustomerServices.Fields.SalesDocumentItem_Amount}]
-    , CASE WHEN {CustomerServices.Fields.SalesDocumentItem_Product_ID} IS NOT NULL THEN '' ELSE {CustomerServices.Fields.SalesDocumentItem_Description} END AS {CustomerServices.Fields.SalesDocumentItem_Description}
-    , CASE WHEN {CustomerServices.Fields.SalesDocumentItem_Product_ID} <> {CustomerServices.Fields.SalesDocumentItem_ProductVariant_ID} AND COALESCE({CustomerServices.Fields.SalesDocumentItem_Name2},'')<>''
-    THEN COALESCE({CustomerServices.Fields.SalesDocumentItem_Name},'') + ',' + ' ' + COALESCE({CustomerServices.Fields.SalesDocumentItem_Name2},'') 
-    ELSE {CustomerServices.Fields.SalesDocumentItem_Name} END AS {CustomerServices.Fields.SalesDocumentItem_DisplayName}, {CustomerServices.Fields.SalesDocumentItem_IncludeInSum} AS InheritedIncludeInSum
-    , CASE WHEN {CustomerServices.Fields.SalesDocumentItem_BOID} = {Constants.Sales.Objects.SubtotalLine.Id} THEN 1 ELSE 0 END AS IsSalesLineSubTotal
+      [{Constants.CustomerServices.Fields.SalesDocumentItem_ID}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_BOID}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_Priority_Dimension_ID}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_Flag_Dimension_ID}]
+    , ROW_NUMBER() OVER (ORDER BY [{Constants.CustomerServices.Fields.SalesDocumentItem_NodeOrder}]) AS [{Constants.CustomerServices.Fields.SalesDocumentItem_PositionNumber}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_Product_ID}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_ProductVariant_ID}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_Name}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_Quantity}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_Unit_ID}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_Prize}]
+    , [{Constants.CustomerServices.Fields.SalesDocumentItem_Amount}]
+    , CASE WHEN {Constants.CustomerServices.Fields.SalesDocumentItem_Product_ID} IS NOT NULL THEN '' ELSE {Constants.CustomerServices.Fields.SalesDocumentItem_Description} END AS {Constants.CustomerServices.Fields.SalesDocumentItem_Description}
+    , CASE WHEN {Constants.CustomerServices.Fields.SalesDocumentItem_Product_ID} <> {Constants.CustomerServices.Fields.SalesDocumentItem_ProductVariant_ID} AND COALESCE({Constants.CustomerServices.Fields.SalesDocumentItem_Name2},'')<>''
+    THEN COALESCE({Constants.CustomerServices.Fields.SalesDocumentItem_Name},'') + ',' + ' ' + COALESCE({Constants.CustomerServices.Fields.SalesDocumentItem_Name2},'') 
+    ELSE {Constants.CustomerServices.Fields.SalesDocumentItem_Name} END AS {Constants.CustomerServices.Fields.SalesDocumentItem_DisplayName}, {Constants.CustomerServices.Fields.SalesDocumentItem_IncludeInSum} AS InheritedIncludeInSum
+    , CASE WHEN {Constants.CustomerServices.Fields.SalesDocumentItem_BOID} = {Constants.Sales.Objects.SubtotalLine.Id} THEN 1 ELSE 0 END AS IsSalesLineSubTotal
     , CASE WHEN SalesDocumentItem_SourceOrder_SalesDocumentItem_ID IS NOT NULL OR 
         SalesDocumentItem_SourceOffer_SalesDocumentItem_ID IS NOT NULL OR
         SalesDocumentItem_SourceDeliveryNote_SalesDocumentItem_ID IS NOT NULL OR
         SalesDocumentItem_SourceRental_SalesDocumentItem_ID IS NOT NULL THEN 1 ELSE 0 END AS LineHasSourceLine",
 
                        FromSQLSection = $@"
-FROM terpSalesDocumentsItems INNER JOIN terpSalesDocumentsItems2 ON {CustomerServices.Fields.SalesDocumentItem_ID}=SalesDocumentItem2_ID",
+FROM terpSalesDocumentsItems INNER JOIN terpSalesDocumentsItems2 ON {Constants.CustomerServices.Fields.SalesDocumentItem_ID}=SalesDocumentItem2_ID",
 
                        WhereSQLSection = $@"
 WHERE 
-	{CustomerServices.Fields.SalesDocumentItem_BOID} IN ({string.Join(", ", memberIds)})
-	AND {CustomerServices.Fields.SalesDocumentItem_SalesDocument_ID} = 
-    (SELECT {CustomerServices.Fields.Case_DeliveryNote_SalesDocument_ID} FROM terpCases WHERE {CustomerServices.Fields.Case_ID} = @selectedItemId)"
+	{Constants.CustomerServices.Fields.SalesDocumentItem_BOID} IN ({string.Join(", ", memberIds)})
+	AND {Constants.CustomerServices.Fields.SalesDocumentItem_SalesDocument_ID} = 
+    (SELECT {Constants.CustomerServices.Fields.Case_DeliveryNote_SalesDocument_ID} FROM terpCases WHERE {Constants.CustomerServices.Fields.Case_ID} = @selectedItemId)"
                    };
         }
 

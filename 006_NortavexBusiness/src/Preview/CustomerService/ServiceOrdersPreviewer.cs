@@ -53,23 +53,23 @@ namespace Nortavex.Business.Preview.CustomerService
             // The columns marked as hyperlinks are the ones that have a single-click open action
             // registered below.
             List<ViewColumnInfo> columns = new List<ViewColumnInfo> {
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.Case_Priority_Dimension_ID, CaptionPictureName = Constants.Preview.Images.TableColumnHeaderPriority, CacheFormatInfo = DisplayFormat.Types.Info.PictureName, MinWidth = 27, MaxWidth = 27},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.Case_Flag_Dimension_ID, CaptionPictureName = Constants.Preview.Images.TableColumnHeaderFlag, CacheFormatInfo = DisplayFormat.Types.Info.PictureName, MinWidth = 27, MaxWidth = 27},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.Case_Number, CaptionKey = "*_Number", IsHyperLink = true},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.Case_ReportedDate, CaptionKey = Constants.Common.Objects.Date.Key },
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.Case_AccountContact_ID, CaptionKey = Constants.Common.Objects.Contact.Key, CacheFormatInfo = Constants.CacheFormats.Medium, IsHyperLink = true},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.Case_Subject, CaptionKey = "Subject", IsHyperLink = true},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.Case_Status_Dimension_ID, CaptionKey = "*Document_Edit_Status_Dimension_ID", CacheFormatInfo = Constants.CacheFormats.Medium},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.Case_Project_ID, CaptionKey = ObjectsProject.Project.Key, CacheFormatInfo = Constants.CacheFormats.Medium, IsHyperLink = true},
-                                new ViewColumnInfo {FieldName = CustomerServices.Fields.Case_AssignedTo_Personnel_ID, CaptionKey = "*_Responsible_Personnel_ID", CacheFormatInfo = Constants.CacheFormats.Medium, IsHyperLink = true},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.Case_Priority_Dimension_ID, CaptionPictureName = Constants.Preview.Images.TableColumnHeaderPriority, CacheFormatInfo = DisplayFormat.Types.Info.PictureName, MinWidth = 27, MaxWidth = 27},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.Case_Flag_Dimension_ID, CaptionPictureName = Constants.Preview.Images.TableColumnHeaderFlag, CacheFormatInfo = DisplayFormat.Types.Info.PictureName, MinWidth = 27, MaxWidth = 27},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.Case_Number, CaptionKey = "*_Number", IsHyperLink = true},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.Case_ReportedDate, CaptionKey = Constants.Common.Objects.Date.Key },
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.Case_AccountContact_ID, CaptionKey = Constants.Common.Objects.Contact.Key, CacheFormatInfo = Constants.CacheFormats.Medium, IsHyperLink = true},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.Case_Subject, CaptionKey = "Subject", IsHyperLink = true},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.Case_Status_Dimension_ID, CaptionKey = "*Document_Edit_Status_Dimension_ID", CacheFormatInfo = Constants.CacheFormats.Medium},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.Case_Project_ID, CaptionKey = ObjectsProject.Project.Key, CacheFormatInfo = Constants.CacheFormats.Medium, IsHyperLink = true},
+                                new ViewColumnInfo {FieldName = Constants.CustomerServices.Fields.Case_AssignedTo_Personnel_ID, CaptionKey = "*_Responsible_Personnel_ID", CacheFormatInfo = Constants.CacheFormats.Medium, IsHyperLink = true},
                             };
             List<ViewGridColumnFilterInfo> filters = new List<ViewGridColumnFilterInfo>();
-            filters.Add(new ViewGridColumnDictionaryFilterInfo { FieldName = CustomerServices.Fields.Case_Priority_Dimension_ID, BusinessObjectGuid = Constants.Common.Objects.Priority.Guid });
-            filters.Add(new ViewGridColumnDictionaryFilterInfo { FieldName = CustomerServices.Fields.Case_Flag_Dimension_ID, BusinessObjectGuid = Constants.Common.Objects.Flag.Guid });
-            filters.Add(new ViewGridColumnNumberFilterInfo { FieldName = CustomerServices.Fields.Case_Number, FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText("*_Number") });
+            filters.Add(new ViewGridColumnDictionaryFilterInfo { FieldName = Constants.CustomerServices.Fields.Case_Priority_Dimension_ID, BusinessObjectGuid = Constants.Common.Objects.Priority.Guid });
+            filters.Add(new ViewGridColumnDictionaryFilterInfo { FieldName = Constants.CustomerServices.Fields.Case_Flag_Dimension_ID, BusinessObjectGuid = Constants.Common.Objects.Flag.Guid });
+            filters.Add(new ViewGridColumnNumberFilterInfo { FieldName = Constants.CustomerServices.Fields.Case_Number, FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText("*_Number") });
             // The reported-date filter compares dates only and offers year, month and week
             // grouping.
-            filters.Add(new ViewGridColumnDateFilterInfo{ FieldName = CustomerServices.Fields.Case_ReportedDate, WithTime = false, FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey), Options = DateFilterOptions.FilterByYear | DateFilterOptions.FilterByMonth | DateFilterOptions.FilterByWeek});
+            filters.Add(new ViewGridColumnDateFilterInfo{ FieldName = Constants.CustomerServices.Fields.Case_ReportedDate, WithTime = false, FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey), Options = DateFilterOptions.FilterByYear | DateFilterOptions.FilterByMonth | DateFilterOptions.FilterByWeek});
             ViewGridInfo gridInfo = new ViewGridInfo
             {
                 SQL = GetSQL(),
@@ -82,11 +82,11 @@ namespace Nortavex.Business.Preview.CustomerService
             // Clicking the number or the subject opens the case itself. Clicking the contact,
             // project or personnel cells opens the record whose ID is held in that field, so those
             // columns must stay in the SELECT list.
-            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = CustomerServices.Fields.Case_Number, Clicks = 1, OpenItemIdFieldName = ItemIdFieldName});
-            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = CustomerServices.Fields.Case_Subject, Clicks = 1, OpenItemIdFieldName = ItemIdFieldName});
-            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = CustomerServices.Fields.Case_AccountContact_ID, Clicks = 1, OpenItemIdFieldName = CustomerServices.Fields.Case_AccountContact_ID});
-            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = CustomerServices.Fields.Case_Project_ID, Clicks = 1, OpenItemIdFieldName = CustomerServices.Fields.Case_Project_ID});
-            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = CustomerServices.Fields.Case_AssignedTo_Personnel_ID, Clicks = 1, OpenItemIdFieldName = CustomerServices.Fields.Case_AssignedTo_Personnel_ID});
+            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = Constants.CustomerServices.Fields.Case_Number, Clicks = 1, OpenItemIdFieldName = ItemIdFieldName});
+            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = Constants.CustomerServices.Fields.Case_Subject, Clicks = 1, OpenItemIdFieldName = ItemIdFieldName});
+            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = Constants.CustomerServices.Fields.Case_AccountContact_ID, Clicks = 1, OpenItemIdFieldName = Constants.CustomerServices.Fields.Case_AccountContact_ID});
+            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = Constants.CustomerServices.Fields.Case_Project_ID, Clicks = 1, OpenItemIdFieldName = Constants.CustomerServices.Fields.Case_Project_ID});
+            gridInfo.Actions.Add(new OpenItemActionInfo { EventName = Constants.Events.RowCellClickAction, EventFieldName = Constants.CustomerServices.Fields.Case_AssignedTo_Personnel_ID, Clicks = 1, OpenItemIdFieldName = Constants.CustomerServices.Fields.Case_AssignedTo_Personnel_ID});
             gridInfo.Filters = filters;
             // Sorting is offered only on these four fields; other columns cannot be sorted.
             gridInfo.SortableFieldNames = new List<string> {
