@@ -135,7 +135,7 @@ namespace Nortavex.Business.Common
                 {
                     foreach (var itemUniqueId in itemUniqueIds)
                     {
-                        var item = portal.OpenItem(itemUniqueId.Id, itemUniqueId.Boid, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Edit);
+                        var item = portal.OpenItem(itemUniqueId.Id, itemUniqueId.Boid, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             if (!(item is BW2Browser.BusinessObjects.AttachmentItem documentItem))

@@ -28,7 +28,7 @@ namespace Nortavex.Business.Common
         public void OpenThread()
         {
             var commentId = Properties["Comment_Item_ID"].ValueAsInt64;
-            var commentsPreview = OpenItem(commentId, BusinessItem.OpenStyle.Default, null).CreateItem(Constants.Common.Objects.CommentsPreview.Guid, false);
+            var commentsPreview = OpenItem(commentId, BusinessItem.OpenStyle.Normal, null).CreateItem(Constants.Common.Objects.CommentsPreview.Guid, false);
             commentsPreview.Properties["Runtime_Item_ID"].Value = commentId;
             commentsPreview.Show();
         }
@@ -40,9 +40,9 @@ namespace Nortavex.Business.Common
             // Starts new comments as followed; MustNotSave is false so a change is seen in
             // OnSaveInternal and turned into a subscription update.
             Properties.Add(FollowPropertyName,
-                           BusinessProperty.BusinessPropertyDataTypeEnum.Boolean,
+                           BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean,
                            true,
-                           PropertyInfo.ContentType.NotSpecifiedOrIrrelevant).MustNotSave = false;
+                           PropertyInfo.ContentType.ctNormal).MustNotSave = false;
         }
 
         /// <summary>

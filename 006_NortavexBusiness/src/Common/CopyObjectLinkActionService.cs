@@ -54,7 +54,7 @@ namespace Nortavex.Business.Common
             // building the link throws.
             try
             {
-                item = portal.OpenTypedItem<BusinessSuiteBase>(itemUniqueId, BusinessItem.OpenStyle.Default);
+                item = portal.OpenTypedItem<BusinessSuiteBase>(itemUniqueId, BusinessItem.OpenStyle.Normal);
                 return item.CreateBusinessItemLink();
             }
             finally

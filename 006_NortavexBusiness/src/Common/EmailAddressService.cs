@@ -117,7 +117,7 @@ namespace Nortavex.Business.Common
                 return false;
             }
 
-            var businessItem = portal.OpenItem(uniqueId.Id, uniqueId.Boid, BusinessItem.OpenStyle.ReadOnly);
+            var businessItem = portal.OpenItem(uniqueId.Id, uniqueId.Boid, BusinessItem.OpenStyle.OpenReadOnly);
             try
             {
                 foreach (string availablePropertyName in availablePropertyNames)

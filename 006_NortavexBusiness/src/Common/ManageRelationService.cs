@@ -226,7 +226,7 @@ public class ManageRelationService : IManageRelationService
             BusinessItem item = null;
             try
             {
-                item = portal.OpenItem(id, BusinessItem.OpenStyle.Edit);
+                item = portal.OpenItem(id, BusinessItem.OpenStyle.OpenForWrite);
                 item.AddRelationToDBScipt(script, firstRelationPropertyName, secondRelationPropertyName,
                     relationItemGuid, values, propertiesWithValues);
                 item.SaveAndCloseToDBScript(script, false);
@@ -266,7 +266,7 @@ public class ManageRelationService : IManageRelationService
                 {
                     // Items are opened only to show them; removal here goes through RemoveRelation
                     // rather than a save script.
-                    item = portal.OpenItem(id, BusinessItem.OpenStyle.ShowObject);
+                    item = portal.OpenItem(id, BusinessItem.OpenStyle.Normal);
                     item.RemoveRelation(firstRelationPropertyName, secondRelationPropertyName, relationTable, values);
                 }
                 finally

@@ -144,7 +144,7 @@ namespace Nortavex.Business.Common
                         switch (owner.ReadOnly)
                         {
                             case true:
-                                owner.OpenItem(tagDbClicked.Tag.ItemID, tagDbClicked.Tag.ItemBOID, BusinessItem.OpenStyle.ReadOnly).Show();
+                                owner.OpenItem(tagDbClicked.Tag.ItemID, tagDbClicked.Tag.ItemBOID, BusinessItem.OpenStyle.OpenReadOnly).Show();
                                 break;
                             case false:
                                 owner.OpenItem(tagDbClicked.Tag.ItemID, tagDbClicked.Tag.ItemBOID).Show();

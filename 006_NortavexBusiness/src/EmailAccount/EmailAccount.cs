@@ -146,7 +146,7 @@ namespace Nortavex.Business.EmailAccount
             base.OnCreate();
             // Starts as the placeholder, so the stored hash is neither shown nor rehashed unless
             // the user types a new password.
-            Properties.Add(EmailAccountConstants.Properties.RuntimePassword, BusinessProperty.BusinessPropertyDataTypeEnum.AlphaNumeric, true, new PropertyInfo.ContentType()).Value = EmailAccountConstants.Properties.PasswordInitedValue;
+            Properties.Add(EmailAccountConstants.Properties.RuntimePassword, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, new PropertyInfo.ContentType()).Value = EmailAccountConstants.Properties.PasswordInitedValue;
 
             ListItems protocols = new ListItems(true);
             // Adds seven entries, ids 0 through 6. Each caption comes from a translation key such
@@ -397,7 +397,7 @@ namespace Nortavex.Business.EmailAccount
 
         #region Callable actions
 
-        [CallableAction(CallableActionMode.SaveIfNeeded)]
+        [CallableAction(CallableActionMode.SaveBeforeInvoke)]
         public void UploadPrivateCertificate()
         {
             // The item is reopened for edit by ID below, so pending edits are saved and the lock
@@ -452,7 +452,7 @@ namespace Nortavex.Business.EmailAccount
                 BusinessItem item = null;
                 try
                 {
-                    item = Portal.OpenItem(ID, BusinessItem.OpenStyle.OpenForEdit);
+                    item = Portal.OpenItem(ID, BusinessItem.OpenStyle.OpenForWrite);
                     item.Properties["EmailAccount_Certificate"].ManagedValue = certificate;
                     item.Properties["EmailAccount_CertificateSalt"].ManagedValue = passwordEncryptionResult.Item2;
                     item.Properties["EmailAccount_CertificatePasswordEncrypted"].ManagedValue = passwordEncryptionResult.Item1;
@@ -471,7 +471,7 @@ namespace Nortavex.Business.EmailAccount
             }
         }
 
-        [CallableAction(CallableActionMode.SaveIfNeeded)]
+        [CallableAction(CallableActionMode.SaveBeforeInvoke)]
         public void DeletePrivateCertificate()
         {
             if (Reserved || NeedsSave())
@@ -482,7 +482,7 @@ namespace Nortavex.Business.EmailAccount
                 BusinessItem item = null;
                 try
                 {
-                    item = Portal.OpenItem(ID, BusinessItem.OpenStyle.OpenForEdit);
+                    item = Portal.OpenItem(ID, BusinessItem.OpenStyle.OpenForWrite);
                     item.Properties["EmailAccount_Certificate"].ManagedValue = null;
                     // Clears the certificate data and turns off both sign and encrypt, since
                     // neither can work without it.

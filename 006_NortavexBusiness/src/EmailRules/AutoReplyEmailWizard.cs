@@ -46,10 +46,10 @@ namespace Nortavex.Business.EmailRules
 		{
 			base.OnCreate();
 
-			BusinessProperty subjectProperty = this.Properties.Add("Runtime_Subject", BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, PropertyInfo.ContentType.NormalText, 0);
+			BusinessProperty subjectProperty = this.Properties.Add("Runtime_Subject", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
 			subjectProperty.RequiresValue = true;
 
-			BusinessProperty textProperty = this.Properties.Add("Runtime_Text", BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, PropertyInfo.ContentType.NormalText, 0);
+			BusinessProperty textProperty = this.Properties.Add("Runtime_Text", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
 		}
 
 		protected override void OnControlEvent(Forms.Control sender, ControlEventArg e)
@@ -76,7 +76,7 @@ namespace Nortavex.Business.EmailRules
 				}
 				else if (sender.Name == "ButtonNone")
 				{
-					this.DialogResult = BusinessItem.BW2DialogResult.No;
+					this.DialogResult = BusinessItem.BW2DialogResult.Cancel;
 				}
 				else
 				{

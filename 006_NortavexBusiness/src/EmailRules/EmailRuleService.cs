@@ -231,7 +231,7 @@ namespace Nortavex.Business.EmailRules
                             // Delete on the wizard keeps the values the dialog was opened with,
                             // not the edited ones. Cancel returns null so the caller can tell "no
                             // change" apart from a result.
-                            return dialogResult == BusinessItem.BW2DialogResult.Delete ? new object[]{new EmailMessageContent { Subject = subject,Body = text}}
+                            return dialogResult == BusinessItem.BW2DialogResult.None ? new object[]{new EmailMessageContent { Subject = subject,Body = text}}
                                                                                        : new object[] {new EmailMessageContent{ Subject = form.Subject, Body = form.Text}};
                         }
                         finally
@@ -473,7 +473,7 @@ WHERE Account_ID = {accountId}";
             // Id 0 means nothing is preselected in the browse dialog. A returned 0 means nothing
             // was chosen, and the result is then null.
             long id = currentValues.IsEmpty() ? 0 : Convert.ToInt64(currentValues[0]);
-            MessageBoxButton dlgResult = MessageBoxButton.Undefined;
+            MessageBoxButton dlgResult = MessageBoxButton.OK;
 
             id = item.Browse(objectGuid, id, validationRuleSQL ?? String.Empty, string.Empty, ref dlgResult);
             if(id != 0)
@@ -558,7 +558,7 @@ WHERE Account_ID = {accountId}";
             // A null current value opens the multi-select dialog with nothing preselected. Every
             // element must be a boxed long.
             long[] ids = currentValues != null ? currentValues.Cast<long>().ToArray() : null;
-            MessageBoxButton dlgResult = MessageBoxButton.Undefined;
+            MessageBoxButton dlgResult = MessageBoxButton.OK;
 
             ids = item.BrowseMultiSelect(objectGuid, restrictionSQL ?? String.Empty, string.Empty, ref dlgResult, ids);
             return !ids.IsEmpty() ? ids.Cast<object>().ToArray() : null;

@@ -48,7 +48,7 @@ ORDER BY Item_MutationDate DESC",
                     try
                     {
                         doc = (DocumentBase)Portal.CurrentInstance.OpenItem(docId,
-                            BusinessItem.OpenStyle.OpenStandard);
+                            BusinessItem.OpenStyle.Normal);
 
                         // The document is opened only to copy its file to disk and read the bytes;
                         // the finally block closes it again even if reading fails.

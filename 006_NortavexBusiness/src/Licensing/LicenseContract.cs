@@ -48,7 +48,7 @@ namespace Nortavex.Business.Licensing
       return overview.GetPackagePrice(packageId, quantity);
     }
 
-    [CallableAction(mode: CallableActionMode.Server)]
+    [CallableAction(mode: CallableActionMode.None)]
     public async Task SendLicenseRequest()
     {
       // Saves first so that the request is sent with the stored state of the contract.
@@ -65,7 +65,7 @@ namespace Nortavex.Business.Licensing
       this.Close();
     }
 
-    [CallableAction(mode:CallableActionMode.Server)]
+    [CallableAction(mode:CallableActionMode.None)]
     public async Task RevokeLicenseRequest()
     {
       this.Save();

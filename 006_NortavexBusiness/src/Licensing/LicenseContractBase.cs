@@ -39,10 +39,10 @@ namespace Nortavex.Business.Licensing
 
             // Runtime properties are filled from queries rather than stored, and are refreshed on
             // open and on item updates.
-            this.Properties.Add("Runtime_TotalAmount", BusinessPropertyDataTypeEnum.Float, true, ContentType.Null);
-            this.Properties.Add("Runtime_DatabaseQuotaMb", BusinessPropertyDataTypeEnum.Int, true, ContentType.Null);
-            this.Properties.Add("Runtime_ArchiveQuotaMb", BusinessPropertyDataTypeEnum.Int, true, ContentType.Null);
-            this.Properties.Add("Runtime_NumberOfCompanies", BusinessPropertyDataTypeEnum.Int, true, ContentType.Null);
+            this.Properties.Add("Runtime_TotalAmount", BusinessPropertyDataTypeEnum.tDecimal, true, ContentType.ctNormal);
+            this.Properties.Add("Runtime_DatabaseQuotaMb", BusinessPropertyDataTypeEnum.tInteger, true, ContentType.ctNormal);
+            this.Properties.Add("Runtime_ArchiveQuotaMb", BusinessPropertyDataTypeEnum.tInteger, true, ContentType.ctNormal);
+            this.Properties.Add("Runtime_NumberOfCompanies", BusinessPropertyDataTypeEnum.tInteger, true, ContentType.ctNormal);
 
             this.Menus.Add("PrintLicenseContract", "Print", "print");
         }

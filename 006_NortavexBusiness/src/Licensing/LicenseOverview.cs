@@ -1232,7 +1232,7 @@ ON p1.LicensePackage_NortavexId = p2.LicensePackage_NortavexId AND p1.LicensePac
             this.ExecuteAsBackgroundProcess<IInteractive>(
                 new BackgroundProcessSettings {
                     Title = "DeactivateCampaignTargets",
-                    KeepOpenOptions = BackgroundProcessKeepOpenOptions.MultipleUsage | BackgroundProcessKeepOpenOptions.OnlyOnWarnings,
+                    KeepOpenOptions = BackgroundProcessKeepOpenOptions.None | BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed,
                     IsAutoDispose = true,
                     IsAllowCancel = true
                 },

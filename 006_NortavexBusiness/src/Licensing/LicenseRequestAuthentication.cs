@@ -14,8 +14,8 @@ namespace Nortavex.Business.Licensing
 
             // Both are runtime-only string properties added on creation, so the form can bind to
             // them.
-            this.Properties.Add("Runtime_Username", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.None, 0);
-            this.Properties.Add("Runtime_Password", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.None, 0);
+            this.Properties.Add("Runtime_Username", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("Runtime_Password", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 
         }
         protected override void OnControlEvent(Control sender, ControlEventArg e)

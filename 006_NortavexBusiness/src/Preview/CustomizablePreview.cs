@@ -520,7 +520,7 @@ namespace Nortavex.Business.Preview
             // Each document action opens the item, runs it, and closes it. The finally block
             // closes the item even if the action throws, and the IsClosed check stops a second
             // Close after success.
-            var copyDoc = this.dataProviderPortal.OpenItem(id, BusinessItem.OpenStyle.Various, null) as OblaTec.BusinessSuite.Documents.DocumentBase;
+            var copyDoc = this.dataProviderPortal.OpenItem(id, BusinessItem.OpenStyle.Normal, null) as OblaTec.BusinessSuite.Documents.DocumentBase;
             if (copyDoc == null)
                 return;
             try
@@ -539,7 +539,7 @@ namespace Nortavex.Business.Preview
 
         public void PrintDocument(long id)
         {
-            var copyDoc = this.dataProviderPortal.OpenItem(id, BusinessItem.OpenStyle.Various, null) as OblaTec.BusinessSuite.Documents.DocumentBase;
+            var copyDoc = this.dataProviderPortal.OpenItem(id, BusinessItem.OpenStyle.Normal, null) as OblaTec.BusinessSuite.Documents.DocumentBase;
             if (copyDoc == null)
                 return;
             try
@@ -558,7 +558,7 @@ namespace Nortavex.Business.Preview
 
         public void SaveFileAsDocument(long id)
         {
-            var copyDoc = this.dataProviderPortal.OpenItem(id, BusinessItem.OpenStyle.Various, null) as OblaTec.BusinessSuite.Documents.FileDocument;
+            var copyDoc = this.dataProviderPortal.OpenItem(id, BusinessItem.OpenStyle.Normal, null) as OblaTec.BusinessSuite.Documents.FileDocument;
             if (copyDoc == null)
                 return;
             try
@@ -577,7 +577,7 @@ namespace Nortavex.Business.Preview
 
         public void ShowICalImportWizard(long id)
         {
-            var itemWithTempFile = this.dataProviderPortal.OpenItem(id, BusinessItem.OpenStyle.Various, null) as OblaTec.BusinessSuite.Documents.FileDocument;
+            var itemWithTempFile = this.dataProviderPortal.OpenItem(id, BusinessItem.OpenStyle.Normal, null) as OblaTec.BusinessSuite.Documents.FileDocument;
             // There is no null check here, unlike the other actions: an item that is not a
             // FileDocument causes a NullReferenceException.
             string tmpFilePath = itemWithTempFile.GetDocumentCopy();

@@ -73,7 +73,7 @@ namespace Nortavex.Business.Sales
         public void CreateMessage(long accountId, decimal overrun, MessageType type)
         {
             // Opens the account for modification so the message can be created as its child item.
-            var ai = _portal.OpenItem(accountId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Modify, null);
+            var ai = _portal.OpenItem(accountId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, null);
 
             var bi = ai.CreateItem("b32531fa-6756-45b7-8294-395b8706b1c6", false); //message rule
 

@@ -344,13 +344,13 @@ namespace Nortavex.Business.Sales
 			catch (OblaTec.BW2Browser.BusinessObjects.BW2CancelledException)
 			{
 				ts.TraceEvent(TraceEventType.Warning, 1, "Credit limit update job has been cancelled");
-				base.Status = ResultCode.Cancelled;
+				base.Status = ResultCode.Interrupted;
 			}
 			catch (Exception e)
 			{
 				ts.TraceEvent(TraceEventType.Error, 1, "Credit limit update job failed: " + e.Message);
 				base.UpdateJob("Limit message update failed", 0, 0, 0, 0, OblaTec.BW2Browser.JobEngine.JobNotificationIcon.ID.Warning);
-				base.Status = ResultCode.OK;
+				base.Status = ResultCode.Completed;
 				Reschedule();
 			}
 		}
@@ -567,7 +567,7 @@ AND PurchaseDocument_BOID IN ([{GetItemIDByGuid(342d83f4-b83c-4b0b-8815-5088b192
 			}
 			ts.TraceEvent(TraceEventType.Information, 0, "Deactivating credit limit update job due to registry settings");
 			base.UpdateJob("Job has been deactivated due to registry settings", 0, 0, 0, 0, OblaTec.BW2Browser.JobEngine.JobNotificationIcon.ID.OK);
-			base.Status = ResultCode.OK;
+			base.Status = ResultCode.Completed;
 		}
 
 		/// <summary>

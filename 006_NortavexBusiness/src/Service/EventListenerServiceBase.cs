@@ -84,7 +84,7 @@ namespace Nortavex.Business.Service
 
         protected virtual void OnItemEventCreated(OblaTec.BW2Browser.ItemEventArgs e)
         {
-            var type = OblaTec.BW2Global.ServerEventEnum.ItemCreated;
+            var type = OblaTec.BW2Global.ServerEventEnum.CreateEvent;
 
             if (IsItemEventApplicable(e, type))
             {
@@ -94,7 +94,7 @@ namespace Nortavex.Business.Service
 
         protected virtual void OnItemEventDeleted(OblaTec.BW2Browser.ItemEventArgs e)
         {
-            var type = OblaTec.BW2Global.ServerEventEnum.ItemDeleted;
+            var type = OblaTec.BW2Global.ServerEventEnum.DeleteEvent;
 
             if (IsItemEventApplicable(e, type))
             {
@@ -104,7 +104,7 @@ namespace Nortavex.Business.Service
 
         protected virtual void OnItemEventUpdated(OblaTec.BW2Browser.ItemEventArgs e)
         {
-            var type = OblaTec.BW2Global.ServerEventEnum.ItemUpdated;
+            var type = OblaTec.BW2Global.ServerEventEnum.UpdateEvent;
 
             if (IsItemEventApplicable(e, type))
             {

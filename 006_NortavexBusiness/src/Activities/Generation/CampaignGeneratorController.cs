@@ -36,7 +36,7 @@ namespace Nortavex.Business.Activities.Generation
             var targetsData = CampaignTarget.LoadCampaignTargetData(portal, campaignTargetIds);
 
             var campaignId = targetsData.Select(x => x.CampaignId).Distinct().Single();
-            var campaign = portal.OpenTypedItem<Campaign>(campaignId, Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.OpenForUse);
+            var campaign = portal.OpenTypedItem<Campaign>(campaignId, Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.Normal);
             try
             {
                 var subscriptionMode = campaign.CampaignSubscriptionType;

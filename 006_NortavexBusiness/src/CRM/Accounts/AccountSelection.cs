@@ -17,12 +17,12 @@ namespace Nortavex.Business.CRM.Accounts
 
 			// Filter inputs for the candidate search. Account_AddressLine1 is the only one without
 			// the Runtime_ prefix, so keep its name exactly as the layout expects.
-			Properties.Add("Runtime_Account_LastName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
-			Properties.Add("Account_AddressLine1", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
-			Properties.Add("Runtime_Account_PostalCode", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
-			Properties.Add("Runtime_Account_Street", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
-			Properties.Add("Runtime_Account_HouseNumber", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
-			Properties.Add("Runtime_Account_City", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
+			Properties.Add("Runtime_Account_LastName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add("Account_AddressLine1", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add("Runtime_Account_PostalCode", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add("Runtime_Account_Street", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add("Runtime_Account_HouseNumber", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add("Runtime_Account_City", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 		}
 	}
 }

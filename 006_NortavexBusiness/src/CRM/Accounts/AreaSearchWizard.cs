@@ -9,7 +9,7 @@ namespace Nortavex.Business.CRM.Accounts
 		protected override void OnCreate()
 		{
 			// Search radius in kilometres.
-			var businessProperty = Properties.Add(@"Runtime_Range", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
+			var businessProperty = Properties.Add(@"Runtime_Range", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 
 			var listItems = new ListItems(true);
 

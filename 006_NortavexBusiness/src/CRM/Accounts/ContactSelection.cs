@@ -16,9 +16,9 @@ namespace Nortavex.Business.CRM.Accounts
 			base.OnCreate();
 
 			// The account filter is an item reference, while the name filters are free text.
-			Properties.Add(@"Runtime_AccountContact_Account_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.ItemReference, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
-			Properties.Add(@"Runtime_AccountContact_LastName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
-			Properties.Add(@"Runtime_AccountContact_FirstName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Text, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal, 0);
+			Properties.Add(@"Runtime_AccountContact_Account_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add(@"Runtime_AccountContact_LastName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add(@"Runtime_AccountContact_FirstName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 		}
 	}
 }

@@ -48,7 +48,7 @@ namespace Nortavex.Business.CRM.Accounts
                 var result = selectionDialog.ShowDialog();
                 // Ok stores the chosen record and Cancel marks the event cancelled. Any other
                 // result leaves e unchanged.
-                if (result == BusinessItem.BW2DialogResult.Ok)
+                if (result == BusinessItem.BW2DialogResult.OK)
                 {
                     e.SelectedId = selectionDialog.SelectedItemUniqueId;
                 }
@@ -75,7 +75,7 @@ namespace Nortavex.Business.CRM.Accounts
 
             this.portal.Application.Invoke(new EventHandler((sndr, evnt) =>
             {
-                if (selectionDialog.ShowDialog() == BusinessItem.BW2DialogResult.Ok)
+                if (selectionDialog.ShowDialog() == BusinessItem.BW2DialogResult.OK)
                 {
                     e.SelectedId = selectionDialog.SelectedItemUniqueId;
                 }
@@ -115,7 +115,7 @@ namespace Nortavex.Business.CRM.Accounts
             base.OnCreate();
             this.Properties.Add(
                 "Runtime_ProjectTitle",
-                BusinessProperty.BusinessPropertyDataTypeEnum.Text);
+                BusinessProperty.BusinessPropertyDataTypeEnum.tString);
         }
 
         protected override void OnLayout()
@@ -143,7 +143,7 @@ namespace Nortavex.Business.CRM.Accounts
                 e.Handled = true;
                 var grid = (TreeGrid)this.Host.get_Control(this.GridName);
                 this.SelectedItemUniqueId = new ItemUniqueId(grid.SelectedItemID, grid.SelectedItemBOID);
-                this.DialogResult = BW2DialogResult.Ok;
+                this.DialogResult = BW2DialogResult.OK;
             }
         }
     }
@@ -332,7 +332,7 @@ WHERE Account_Active=1 ORDER BY LastNameMatch DESC, FirstNameMatch DESC";
 
                 this.portal.Application.Invoke(new EventHandler((sender, e) =>
                 {
-                    if (selectionDialog.ShowDialog() == BusinessItem.BW2DialogResult.Ok)
+                    if (selectionDialog.ShowDialog() == BusinessItem.BW2DialogResult.OK)
                     {
                         result = selectionDialog.SelectedItemUniqueId;
                     }
@@ -366,7 +366,7 @@ WHERE Account_Active=1 ORDER BY LastNameMatch DESC, FirstNameMatch DESC";
 
                 this.portal.Application.Invoke(new EventHandler((sender, e) =>
                 {
-                    if (selectionDialog.ShowDialog() == BusinessItem.BW2DialogResult.Ok)
+                    if (selectionDialog.ShowDialog() == BusinessItem.BW2DialogResult.OK)
                     {
                         result = selectionDialog.SelectedItemUniqueId;
                     }

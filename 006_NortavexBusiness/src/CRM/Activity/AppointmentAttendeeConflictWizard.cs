@@ -60,10 +60,10 @@ namespace Nortavex.Business.CRM.Activity
             base.OnCreate();
             this.Properties.Add(
                 AppointmentAttendeeConflictWizard.StartDatePropertyName,
-                BusinessProperty.BusinessPropertyDataTypeEnum.DateTime);
+                BusinessProperty.BusinessPropertyDataTypeEnum.tDate);
             this.Properties.Add(
                 AppointmentAttendeeConflictWizard.EndDatePropertyName,
-                BusinessProperty.BusinessPropertyDataTypeEnum.DateTime);
+                BusinessProperty.BusinessPropertyDataTypeEnum.tDate);
         }
 
         protected override void OnBeforeLayout()

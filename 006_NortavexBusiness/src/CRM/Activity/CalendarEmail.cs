@@ -200,7 +200,7 @@ namespace Nortavex.Business.CRM.Activity
 
 			var propertyInfo = this.Properties.Add(
 				PatternDescriptionPropertyName,
-				BusinessProperty.BusinessPropertyDataTypeEnum.String,
+				BusinessProperty.BusinessPropertyDataTypeEnum.tString,
 				true);
 
 			// The description is only shown in the form and is never stored.
@@ -224,7 +224,7 @@ namespace Nortavex.Business.CRM.Activity
 		/// <summary>
 		/// Accept to be in or organize the meeting
 		/// </summary>
-		[CallableAction(CallableActionMode.Default)]
+		[CallableAction(CallableActionMode.None)]
 		public void Accept()
 		{
 			var comment = Application.InputTextBox(this, "Comment", "Prime", "msgbox2");
@@ -241,7 +241,7 @@ namespace Nortavex.Business.CRM.Activity
 		/// <summary>
 		/// Mark as tentative
 		/// </summary>
-		[CallableAction(CallableActionMode.Default)]
+		[CallableAction(CallableActionMode.None)]
 		public void Tentative()
 		{
 			var comment = Application.InputTextBox(this, "Comment", "Prime", "msgbox2");
@@ -256,7 +256,7 @@ namespace Nortavex.Business.CRM.Activity
 		/// <summary>
 		/// Declines for the meeting
 		/// </summary>
-		[CallableAction(CallableActionMode.Default)]
+		[CallableAction(CallableActionMode.None)]
 		public void Reject()
 		{
 			var comment = Application.InputTextBox(this, "Comment", "Prime", "msgbox2");
@@ -271,7 +271,7 @@ namespace Nortavex.Business.CRM.Activity
 		/// <summary>
 		/// Removes the appointment from the calendar.
 		/// </summary>
-		[CallableAction(CallableActionMode.Default)]
+		[CallableAction(CallableActionMode.None)]
 		public void RemoveFromCalendar()
 		{
 			string iCalUid = this.ICalUid;
@@ -281,7 +281,7 @@ namespace Nortavex.Business.CRM.Activity
 			// Id 0 means the finder returned no stored appointment, so there is nothing to delete.
 			if (appointment != null && appointment.UniqueId.Id != 0)
 			{
-				var appointmentItem = this.OpenItem(appointment.UniqueId.Id, BusinessItem.OpenStyle.Edit);
+				var appointmentItem = this.OpenItem(appointment.UniqueId.Id, BusinessItem.OpenStyle.OpenForWrite);
 				appointmentItem.Delete();
 				// The mail is saved before being deleted, as in ProcessCalendarMail.
 				this.Save();
@@ -422,7 +422,7 @@ namespace Nortavex.Business.CRM.Activity
 
 			// it should be enough to open Appointment item, since its AttendeeEntity and 
 			// RecipientEntity tables have Related_ID and Appointment_ID as PK
-			Appointment jsonApp = this.OpenTypedItem<Appointment>(existingAttendee.UniqueId.Id, BusinessItem.OpenStyle.Edit);
+			Appointment jsonApp = this.OpenTypedItem<Appointment>(existingAttendee.UniqueId.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				// Only the user's own attendee copy may be changed here; the organizer's
@@ -485,7 +485,7 @@ namespace Nortavex.Business.CRM.Activity
 
 			// it should be enough to open Recurrence item, since its AttendeeEntity and 
 			// RecipientEntity tables have Related_ID and Recurrence_ID as PK
-			var recurrenceAppointment = this.OpenTypedItem<RecurrenceAppointment>(existingAttendee.UniqueId.Id, existingAttendee.UniqueId.Boid, BusinessItem.OpenStyle.Edit);
+			var recurrenceAppointment = this.OpenTypedItem<RecurrenceAppointment>(existingAttendee.UniqueId.Id, existingAttendee.UniqueId.Boid, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				if (!recurrenceAppointment.IsAttendeeRecurrence)
@@ -638,7 +638,7 @@ namespace Nortavex.Business.CRM.Activity
 			// MasterUniqueId is used, not the attendee's own id.
 			RecurrenceAppointment recurrence = this.Portal.OpenTypedItem<RecurrenceAppointment>(
 				recurrenceAttendee.MasterUniqueId.Id, recurrenceAttendee.MasterUniqueId.Boid,
-				BusinessItem.OpenStyle.DocumentFromSubsApp);
+				BusinessItem.OpenStyle.Normal);
 			try
 			{
 				var occurrenceId = this.Properties[CommonProperties.CalendarMail_RecurrenceId].ValueAsDateTime;
@@ -890,7 +890,7 @@ namespace Nortavex.Business.CRM.Activity
 					try
 					{
 						appointment = Portal.CurrentInstance.OpenItem(existingAttendee.UniqueId.Id,
-							BusinessItem.OpenStyle.Edit);
+							BusinessItem.OpenStyle.OpenForWrite);
 
 						var partStatus = CalendarInvitationEnumerationExtensions.ParseParticipantStatus(this.Properties["CalendarMail_PartStat"].ValueAsString);
 

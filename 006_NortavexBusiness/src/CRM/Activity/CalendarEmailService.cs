@@ -71,7 +71,7 @@ namespace Nortavex.Business.CRM.Activity
             var masterAppointment = this.portal.OpenTypedItem<Appointment>(
                 masterAppointmentId,
                 Constants.Activities.Objects.Appointment.Id,
-                BusinessItem.OpenStyle.ReadOnly);
+                BusinessItem.OpenStyle.OpenReadOnly);
 
             try
             {
@@ -122,7 +122,7 @@ namespace Nortavex.Business.CRM.Activity
             var masterRecurrence = this.portal.OpenTypedItem<RecurrenceAppointment>(
                 masterRecurrenceId,
                 Constants.Activities.Objects.AppointmentRecurrence.Id,
-                BusinessItem.OpenStyle.ReadOnly);
+                BusinessItem.OpenStyle.OpenReadOnly);
 
             try
             {
@@ -178,7 +178,7 @@ namespace Nortavex.Business.CRM.Activity
             // one.
             var attendeeAppointment = portal.OpenItem(
                 attendee.UniqueId.Id,
-                BusinessItem.OpenStyle.ReadForUpdateTran);
+                BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 attendeeAppointment.Properties["CalendarActivity_InvitationStatus_Dimension_ID"].ManagedValue
@@ -208,7 +208,7 @@ namespace Nortavex.Business.CRM.Activity
             var attendeeRecurrence = portal.OpenItem(
                 attendee.UniqueId.Id,
                 attendee.UniqueId.Boid,
-                BusinessItem.OpenStyle.ReadForUpdateTran);
+                BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 // An attendee id may point at either a recurrence item or a recurrence-attendee
@@ -411,7 +411,7 @@ namespace Nortavex.Business.CRM.Activity
                 var appointment = this.portal.OpenTypedItem<Appointment>(
                     attendee.UniqueId.Id,
                     Constants.Activities.Objects.Appointment.Id,
-                    BusinessItem.OpenStyle.ReadOnly);
+                    BusinessItem.OpenStyle.OpenReadOnly);
                 try
                 {
                     attendees = appointment.LoadAllAttendees();
@@ -450,7 +450,7 @@ namespace Nortavex.Business.CRM.Activity
                 var appointment = this.portal.OpenTypedItem<RecurrenceAppointment>(
                     attendee.UniqueId.Id,
                     Constants.Activities.Objects.AppointmentRecurrence.Id,
-                    BusinessItem.OpenStyle.ReadOnly);
+                    BusinessItem.OpenStyle.OpenReadOnly);
                 try
                 {
                     recurrencePattern = appointment.RecurrencePattern;

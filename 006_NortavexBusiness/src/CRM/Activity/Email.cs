@@ -153,7 +153,7 @@ namespace Nortavex.Business.CRM.Activity
             {
                 Menus.Add(
                             SendAsConfidentialCheckBoxKey,
-                            CheckBoxMenuItem.CheckBoxStyle.Program2,
+                            CheckBoxMenuItem.CheckBoxStyle.Button,
                             false,
                             SendAsConfidentionalCaptionKey,
                             "ClbEmailConfidential")
@@ -161,7 +161,7 @@ namespace Nortavex.Business.CRM.Activity
 
                 Menus.Add(
                             ReadConfirmationCheckBoxKey,
-                            CheckBoxMenuItem.CheckBoxStyle.Program2,
+                            CheckBoxMenuItem.CheckBoxStyle.Button,
                             false,
                             ReadConfirmationCaptionKey,
                             "ClbEmailReadConfirm")
@@ -169,7 +169,7 @@ namespace Nortavex.Business.CRM.Activity
 
                 Menus.Add(
                             EncryptCheckBoxKey,
-                            CheckBoxMenuItem.CheckBoxStyle.Program2,
+                            CheckBoxMenuItem.CheckBoxStyle.Button,
                             false,
                             EncryptCaptionKey,
                             "ClbEmailEncrypt")
@@ -610,7 +610,7 @@ namespace Nortavex.Business.CRM.Activity
 
         #region Public Methods
 
-        [CallableAction(CallableActionMode.Add)]
+        [CallableAction(CallableActionMode.None)]
         public void SaveAsRfc822File()
         {
             string newFilePath = FileDialog.SaveAsDialog(
@@ -658,7 +658,7 @@ namespace Nortavex.Business.CRM.Activity
             return converter.ConvertToBytes(this);
         }
 
-        [CallableAction(CallableActionMode.Program, "FORWARD_ATTACHMENT")]
+        [CallableAction(CallableActionMode.SharedAction, "FORWARD_ATTACHMENT")]
         public static void ForwardAsAttachments(ActionCallerInfo aci)
         {
             try

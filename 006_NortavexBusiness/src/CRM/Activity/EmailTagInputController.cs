@@ -173,7 +173,7 @@ namespace Nortavex.Business.CRM.Activity
 		private void BrowseForEmails(string browseGuid)
 		{
 			var filter = GetSqlRestrictionByActiveEmailAddress(browseGuid);
-			MessageBoxButton confirmButton = MessageBoxButton.Ok;
+			MessageBoxButton confirmButton = MessageBoxButton.OK;
 			var browsedItems = owner.BrowseMultiSelect(browseGuid, filter, string.Empty, ref confirmButton);
 			if (browsedItems == null || !browsedItems.Any())
 			{
@@ -203,7 +203,7 @@ namespace Nortavex.Business.CRM.Activity
 				extraWhere += " AND ([{IsAdmin()}] = 0 OR [{SQLTemplate.MailDistributionLists.WhereGlobalListSecurity}])";
 			}
 
-			MessageBoxButton confirmButton = MessageBoxButton.Ok;
+			MessageBoxButton confirmButton = MessageBoxButton.OK;
 			var browsedItems = owner.BrowseMultiSelect(browseGuid, extraWhere, string.Empty, ref confirmButton);
 			if (browsedItems == null || !browsedItems.Any())
 			{

@@ -260,9 +260,9 @@ namespace Nortavex.Business.CRM.Activity
 
 			Properties.Add(
 				"Runtime_Duration",
-				/*dataType = */BusinessProperty.BusinessPropertyDataTypeEnum.bdFloat,
+				/*dataType = */BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal,
 				/*calculated = */true,
-				/*contentType = */PropertyInfo.ContentType.None);
+				/*contentType = */PropertyInfo.ContentType.ctNormal);
 
 			SetDuration();
 			var listItems = new ListItems(false);
@@ -741,8 +741,8 @@ namespace Nortavex.Business.CRM.Activity
 
 			// && binds tighter than ||, so the ID and type checks apply only to sveDeleted. Every
 			// sveUpdated event gets through.
-			if (se.EventType == ServerEventEnum.sveUpdated ||
-				se.EventType == ServerEventEnum.sveDeleted &&
+			if (se.EventType == ServerEventEnum.UpdateEvent ||
+				se.EventType == ServerEventEnum.DeleteEvent &&
 				se.Item_ID is long &&
 				Convert.ToInt64(se.Item_ID) == ID)
 			{
@@ -750,7 +750,7 @@ namespace Nortavex.Business.CRM.Activity
 				{
 					// For a delete, private routing is skipped when the privacy value has been
 					// edited and not saved.
-					if (se.EventType == ServerEventEnum.sveUpdated || !Properties["Recurrence_Private_Dimension_ID"].HasChanged)
+					if (se.EventType == ServerEventEnum.UpdateEvent || !Properties["Recurrence_Private_Dimension_ID"].HasChanged)
 					{
 						var assigneeId = Properties["Recurrence_Personnel_ID"]
 							.ValueAsInt64;

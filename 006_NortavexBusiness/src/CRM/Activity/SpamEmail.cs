@@ -25,13 +25,13 @@ namespace Nortavex.Business.CRM.Activity
 			// Acts on creation, or on an update of this item, and only while the e-mail is
 			// private.
 			if (
-				((se.EventType == ServerEventEnum.Created) ||
-				 ((se.EventType == ServerEventEnum.Updated) &&
+				((se.EventType == ServerEventEnum.CreateEvent) ||
+				 ((se.EventType == ServerEventEnum.UpdateEvent) &&
 				  Equals(se.Item_ID, ID))) && IsPrivate())
 			{
 				// On an update that changes the private flag itself, the event is left to the base
 				// handling.
-				if (se.EventType == ServerEventEnum.Created || !Properties["Activity_Private_Dimension_ID"].HasChanged)
+				if (se.EventType == ServerEventEnum.CreateEvent || !Properties["Activity_Private_Dimension_ID"].HasChanged)
 				{
 					var pid = Properties["Activity_AssignedTo_Personnel_ID"].ValueAsInt64;
 					if (pid != 0)
@@ -45,7 +45,7 @@ namespace Nortavex.Business.CRM.Activity
 			}
 		}
 
-		[CallableAction(CallableActionMode.ClientAndServer)]
+		[CallableAction(CallableActionMode.None)]
 		public void ConvertToEmail()
 		{
 			// The sender is unblocked first, outside the transaction below, so this stays in place
@@ -88,7 +88,7 @@ namespace Nortavex.Business.CRM.Activity
 			}
 		}
 
-		[CallableAction(CallableActionMode.ClientAndServer)]
+		[CallableAction(CallableActionMode.None)]
 		public void UnblockSender()
 		{
 			// The sender is unblocked for both the assigned team and the assigned person; an ID of
@@ -120,7 +120,7 @@ namespace Nortavex.Business.CRM.Activity
 						                             " AND EmailSent_User_ID = " + id);
 						// The insert runs only when the count is 0, so repeated unblocks never add
 						// duplicate rows for the same address and user.
-						script.AddIf(DBCondition.NoRowsReturned, "[{ResultSet.RowCount.cnt}] = 0");
+						script.AddIf(DBCondition.CompareValue, "[{ResultSet.RowCount.cnt}] = 0");
 						script.AddSQL("INSERT INTO terpEmailsSent (EmailSent_Address, EmailSent_User_ID) VALUES (@1, " + id + ")", emailAddressValue);
 						script.AddEndIf();
 						script.Execute();

@@ -171,7 +171,7 @@ ORDER BY ChecklistItem_NodeOrder");
                     try
                     {
                        checkListItem= portal.Application.StartItem.OpenItem(checkListItemRow.AsInt64("ChecklistItem_ID"),
-                            BusinessItem.OpenStyle.SuspendLists, null);
+                            BusinessItem.OpenStyle.Normal, null);
 
                         checkListItem.Properties["ChecklistItem_NodeOrder"].Value = nodeOrder + 1;
 

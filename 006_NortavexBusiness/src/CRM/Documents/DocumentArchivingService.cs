@@ -66,7 +66,7 @@ namespace Nortavex.Business.CRM.Documents
             try
             {
                 documentItem = portal.OpenTypedItem<DocumentBase>(documentId, documentBOID,
-                    BusinessItem.OpenStyle.IsEditing);
+                    BusinessItem.OpenStyle.OpenForWrite);
                 var documentArchiveFilePath = this.GetArchivedDocumentPath(serverArchivePath, documentItem.GUID, documentItem.Extension);
 
                 var documentArchiveFilePathBasePath = Path.GetDirectoryName(documentArchiveFilePath);
@@ -132,7 +132,7 @@ namespace Nortavex.Business.CRM.Documents
                 {
                     try
                     {
-                        documentItem = portal.OpenTypedItem<DocumentBase>(documentId, documentBOID, BusinessItem.OpenStyle.IsNormal);
+                        documentItem = portal.OpenTypedItem<DocumentBase>(documentId, documentBOID, BusinessItem.OpenStyle.Normal);
                         // Hash comparison of the restored copy against the archive file decides
                         // whether the archive files may be deleted.
                         var documentCopyPathAfterRestore = documentItem.GetDocumentCopy(); //the GetDocumentCopy queries the document-file from fileserver to hard-drive
@@ -221,7 +221,7 @@ namespace Nortavex.Business.CRM.Documents
             try
             {
                 documentItem = portal.OpenTypedItem<DocumentBase>(documentId, documentBoid,
-                    BusinessItem.OpenStyle.IsEditing);
+                    BusinessItem.OpenStyle.OpenForWrite);
 
                 // Inline, already archived and web-active documents are refused before anything is
                 // logged or moved.

@@ -125,20 +125,20 @@ WHERE DocumentLink_ID = {itemId}";
             var linkSourceItemBoInfo = info.Portal.ConfigurationInfo.BusinessObjectInfos[docLink.ItemBoid];
             // The linked item gets an update event naming this link's GUID as ChildItem so it can
             // drop the link from its sources.
-            var serverEvent = new ServerEventInfo(ServerEventEnum.OnUpdate, docLink.ItemId, docLink.ItemBoid, info.Portal.User.ID, long.MaxValue, null, null);
+            var serverEvent = new ServerEventInfo(ServerEventEnum.UpdateEvent, docLink.ItemId, docLink.ItemBoid, info.Portal.User.ID, long.MaxValue, null, null);
             serverEvent.DataDictionary.Add("ChildItem", docLink.LinkGuid);
             // Objects that allow server events on create, update and delete are handled in this
             // database; others get the event distributed.
-            var target = linkSourceItemBoInfo.AllowServerEventsCreateUpdateDelete ? ServerEventContext.TargetType.LocalXMB : ServerEventContext.TargetType.Distributed;
+            var target = linkSourceItemBoInfo.AllowServerEventsCreateUpdateDelete ? ServerEventContext.TargetType.OnlyServer : ServerEventContext.TargetType.All;
             info.Portal.PostServerEvent(info.AdditionalDBScript, serverEvent, target);
 
             // Remove sources from link
             var documentBoInfo = info.Portal.ConfigurationInfo.BusinessObjectInfos[docLink.DocumentBoid];
             // The document side receives the same ChildItem notice; events go into the delete's
             // script so they commit or roll back with it.
-            var linkServerEvent = new ServerEventInfo(ServerEventEnum.OnUpdate, docLink.DocumentId, docLink.DocumentBoid, long.MaxValue, long.MaxValue, null, null);
+            var linkServerEvent = new ServerEventInfo(ServerEventEnum.UpdateEvent, docLink.DocumentId, docLink.DocumentBoid, long.MaxValue, long.MaxValue, null, null);
             linkServerEvent.DataDictionary.Add("ChildItem", docLink.LinkGuid);
-            target = documentBoInfo.AllowServerEventsCreateUpdateDelete ? ServerEventContext.TargetType.LocalXMB : ServerEventContext.TargetType.Distributed;
+            target = documentBoInfo.AllowServerEventsCreateUpdateDelete ? ServerEventContext.TargetType.OnlyServer : ServerEventContext.TargetType.All;
             info.Portal.PostServerEvent(info.AdditionalDBScript, linkServerEvent, target);
 
             // Recounted inside the same script as the delete.
@@ -184,12 +184,12 @@ WHERE DocumentLink_ID = {itemId}";
             {
                 // An unresolved item is addressed by its resolver string, which is substituted
                 // when the script runs.
-                Portal.PostServerEvent(dbs, ServerEventEnum.OnUpdate, ((IResolver)(documentItemId as IResolveID)).ToResolverString(), string.Empty, long.MaxValue, long.MaxValue, string.Empty, string.Empty);
+                Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, ((IResolver)(documentItemId as IResolveID)).ToResolverString(), string.Empty, long.MaxValue, long.MaxValue, string.Empty, string.Empty);
             }
             else
             {
                 long documentItem = Convert.ToInt64(documentItemId);
-                Portal.PostServerEvent(dbs, ServerEventEnum.OnUpdate, documentItem, long.MinValue, long.MaxValue, long.MaxValue, string.Empty, string.Empty);
+                Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, documentItem, long.MinValue, long.MaxValue, long.MaxValue, string.Empty, string.Empty);
             }
 
             // notify Document assigned for a fact that it is linked
@@ -198,7 +198,7 @@ WHERE DocumentLink_ID = {itemId}";
                 // only for real xmb documents - external events for documents in MB1 are handled by MB1
                 long documentId = Properties["DocumentLink_Document_ID"].ValueAsInt64;
                 long documentBOId = Portal.GetItemBOID(documentId);
-                Portal.PostServerEvent(ServerEventEnum.OnUpdate, documentId, documentBOId, string.Empty);
+                Portal.PostServerEvent(ServerEventEnum.UpdateEvent, documentId, documentBOId, string.Empty);
             }
 
         }

@@ -43,7 +43,7 @@ namespace Nortavex.Business.CRM.Documents
             if (selectedId == 0)
                 return selectedImage;
 
-            var bi = portal.OpenItem(selectedId, BusinessItem.OpenStyle.Silent, null);
+            var bi = portal.OpenItem(selectedId, BusinessItem.OpenStyle.Normal, null);
 
             try
             {

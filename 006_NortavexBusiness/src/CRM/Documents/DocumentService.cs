@@ -255,7 +255,7 @@ AND DocumentLink_Item_ID = {2}",
                         {
                             throw new BW2CancelledException("Downloading documents cancelled since the owner object has been closed");
                         }
-                        var document = portal.OpenItem(i.Id, i.Boid, BusinessItem.OpenStyle.ReadOnly);
+                        var document = portal.OpenItem(i.Id, i.Boid, BusinessItem.OpenStyle.OpenReadOnly);
                         try
                         {
                             // Works with a local copy of each source file, so the new attachments
@@ -323,7 +323,7 @@ AND DocumentLink_Item_ID = {2}",
                     {
                         throw new BW2CancelledException("Downloading documents cancelled since the owner object has been closed");
                     }
-                    var document = portal.OpenItem(sourceDocument.Id, sourceDocument.Boid, BusinessItem.OpenStyle.ReadOnly);
+                    var document = portal.OpenItem(sourceDocument.Id, sourceDocument.Boid, BusinessItem.OpenStyle.OpenReadOnly);
                     try
                     {
                         CopyDocument(document);
@@ -392,7 +392,7 @@ WHERE ItemSecuritySetting_Related_Item_ID = {sourceDocument.ID}",
                         {
                             var settingId = Convert.ToInt64(setting["ItemSecuritySetting_ID"]);
                             var boid = Convert.ToInt64(setting["ItemSecuritySetting_BOID"]);
-                            var settingItem = portal.OpenItem(settingId, boid, BusinessItem.OpenStyle.ReadOnly);
+                            var settingItem = portal.OpenItem(settingId, boid, BusinessItem.OpenStyle.OpenReadOnly);
                             try
                             {
                                 var newSetting = settingItem.CreateItemCopy();
@@ -796,7 +796,7 @@ FROM (
             {
                 // The item is opened read-write because editing the document needs write access;
                 // it is always closed afterwards.
-                var documentBusinessItem = portal.OpenTypedItem<DocumentBase>(uniqueId, BusinessItem.OpenStyle.ReadWrite);
+                var documentBusinessItem = portal.OpenTypedItem<DocumentBase>(uniqueId, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     if (documentBusinessItem.IsSerialLetterDetached())
@@ -825,7 +825,7 @@ FROM (
                 {
                     portal.PostServerEvent(
                         script,
-                        ServerEventEnum.SYNC_BROWSER,
+                        ServerEventEnum.UpdateEvent,
                         uniqueId.Id,
                         uniqueId.Boid,
                         portal.User.ID,
@@ -1004,7 +1004,7 @@ FROM (
                 return await fileService.Value.GetCopy(document, CancellationToken.None);
             }
 
-            var item = this.portal.OpenTypedItem<DocumentBase>(documentId, Constants.DocumentManagement.Objects.Document.Id, BusinessItem.OpenStyle.ReadOnly);
+            var item = this.portal.OpenTypedItem<DocumentBase>(documentId, Constants.DocumentManagement.Objects.Document.Id, BusinessItem.OpenStyle.OpenReadOnly);
             try
             {
                 return item.GetDocumentCopy();

@@ -49,7 +49,7 @@ namespace Nortavex.Business.CRM.Documents
         BusinessItem businessItem = null;
         try
         {
-          businessItem = portal.OpenItem( documentId, BusinessItem.OpenStyle.ReadOnly );
+          businessItem = portal.OpenItem( documentId, BusinessItem.OpenStyle.OpenReadOnly );
 
           return GetCreatedDocumentInfoViaBusinessItem( businessItem,
                                                   businessItem.Properties[ "Document_WordAutomationConfigurationXML" ].ValueAsString,
@@ -128,7 +128,7 @@ namespace Nortavex.Business.CRM.Documents
           BusinessItem businessItem = null;
           try
           {
-            businessItem = portal.OpenItem(documentId, BusinessItem.OpenStyle.ReadOnly);
+            businessItem = portal.OpenItem(documentId, BusinessItem.OpenStyle.OpenReadOnly);
             var createdInfos = GetCreatedDocumentInfoViaBusinessItem( businessItem, configurationXML, localDocumentFilePath, extractionLanguageId);
             WriteDocumentInfos( localDocumentFilePath, createdInfos );
           }
@@ -409,7 +409,7 @@ namespace Nortavex.Business.CRM.Documents
       OblaTec.BusinessSuite.Documents.FileDocument picture = null;
       try
       {
-        picture = portal.OpenTypedItem<OblaTec.BusinessSuite.Documents.FileDocument>(pictureId, Business.Constants.DocumentManagement.Objects.Document.Id, BusinessItem.OpenStyle.ReadOnly);
+        picture = portal.OpenTypedItem<OblaTec.BusinessSuite.Documents.FileDocument>(pictureId, Business.Constants.DocumentManagement.Objects.Document.Id, BusinessItem.OpenStyle.OpenReadOnly);
         var pictureName = picture.GetDocumentCopy();
 
         var pictureFileName = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(fileName), System.IO.Path.GetFileName(pictureName));
@@ -435,7 +435,7 @@ namespace Nortavex.Business.CRM.Documents
     {
       switch (column.DataType)
       {
-        case OblaTec.BW2Global.DataTypeEnum.DATETIME:
+        case OblaTec.BW2Global.DataTypeEnum.tDate:
           // HashSet.Add returns false for a name already seen, so each header is written only
           // once.
           if (dateCols.Add(column.Name))
@@ -444,8 +444,7 @@ namespace Nortavex.Business.CRM.Documents
           }
           break;
 
-        case OblaTec.BW2Global.DataTypeEnum.BOID:
-        case OblaTec.BW2Global.DataTypeEnum.AUTONUMBER:
+        case OblaTec.BW2Global.DataTypeEnum.tLong:
           break;
         default:
           if (columns.Add(column.Name))

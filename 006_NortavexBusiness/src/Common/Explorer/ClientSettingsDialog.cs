@@ -46,8 +46,8 @@ namespace Nortavex.Business.Common.Explorer
             // Initial values are set with change notification suppressed so OnPropertyChanged does
             // not run its exclusivity logic during creation.
             SuppressPropertyChanged = true;
-            Properties.Add(LocalSettingsPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean);
-            Properties.Add(DatabaseSettingsPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean);
+            Properties.Add(LocalSettingsPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean);
+            Properties.Add(DatabaseSettingsPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean);
 
             var isCurrentSettingsStoredInDatabase = this.Portal.User.AreUserSettingStoredInDatabase;
             Properties[DatabaseSettingsPropertyName].ManagedValue = isCurrentSettingsStoredInDatabase;

@@ -56,7 +56,7 @@ WHERE EmailAccount_ID = {emailAccountId.Value}");
                 try
                 {
                     item = portal.OpenItem(emailAccountId.Value, Business.Constants.Activities.Objects.EmailAccount.Id,
-                        BusinessItem.OpenStyle.ShowWindow);
+                        BusinessItem.OpenStyle.Normal);
                     item.Properties["EmailAccount_AutoReply"].Value = false;
 
                     item.SaveAndClose();

@@ -49,30 +49,30 @@ namespace Nortavex.Business.Common.Explorer
             result.Add(new MainMenuActionItemInfo
             {
                 Key = "Search",
-                Image = portal.Images.GetImage("GenFindButton", new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage("GenFindButton", new Size(32, 32), MatchingRule.BestMatch),
                 Action = async i => await OpenSearch(i, explorerController, ContainerFactory.GetItem<ISearchController>())
             });
 
             result.Add(new MainMenuActionGroupInfo
             {
                 Key = "Create",
-                Image = portal.Images.GetImage("GenNewButton", new Size(32, 32), MatchingRule.Default),
-                ActiveImage = portal.Images.GetImage("GenNewButtonActive", new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage("GenNewButton", new Size(32, 32), MatchingRule.BestMatch),
+                ActiveImage = portal.Images.GetImage("GenNewButtonActive", new Size(32, 32), MatchingRule.BestMatch),
                 Items = await GetActionsOfCreate(explorerController)
             });
 
             result.Add(new MainMenuActionGroupInfo
             {
                 Key = "User",
-                Image = portal.Images.GetImage("GenUserButton", new Size(32, 32), MatchingRule.Default),
-                ActiveImage = portal.Images.GetImage("GenUserButtonActive", new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage("GenUserButton", new Size(32, 32), MatchingRule.BestMatch),
+                ActiveImage = portal.Images.GetImage("GenUserButtonActive", new Size(32, 32), MatchingRule.BestMatch),
                 Items = await GetUserActions(explorerController)
             });
 
             result.Add(new MainMenuActionItemInfo
             {
                 Key = "Help",
-                Image = portal.Images.GetImage("GenHelpButton", new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage("GenHelpButton", new Size(32, 32), MatchingRule.BestMatch),
                 Action = OpenHelp
             });
 
@@ -86,7 +86,7 @@ namespace Nortavex.Business.Common.Explorer
                 result = result.Prepend(new MainMenuActionItemInfo
                 {
                     Key = "AttendanceTimer",
-                    Image = portal.Images.GetImage("AttendanceTimer", new Size(32, 32), MatchingRule.Default),
+                    Image = portal.Images.GetImage("AttendanceTimer", new Size(32, 32), MatchingRule.BestMatch),
                     Action = async i => await ToggleAttendanceTimer(i, explorerController)
                 }).ToList();
                 
@@ -127,21 +127,21 @@ namespace Nortavex.Business.Common.Explorer
             yield return new MainMenuActionItemInfo
             {
                 Key = Common.Objects.UserSettings.Id.ToString(),
-                Image = portal.Images.GetImage("settings", new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage("settings", new Size(32, 32), MatchingRule.BestMatch),
                 Text = portal.Translation.GetTranslationText("UserSettings"),
                 Action = async i => await explorerController.CreateAndShowItem(Common.Objects.UserSettings.Id)
             };
             yield return new MainMenuActionItemInfo
             {
                 Key = Common.Objects.UserEventSubscriptions.Id.ToString(),
-                Image = portal.Images.GetImage("GenFollow", new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage("GenFollow", new Size(32, 32), MatchingRule.BestMatch),
                 Text = portal.Translation.GetTranslationText("UserEventSubscriptions"),
                 Action = async i => await explorerController.CreateAndShowDialog(Common.Objects.UserEventSubscriptions.Id)
             };
             yield return new MainMenuActionItemInfo
             {
                 Key = Common.Objects.ClientSettings.Id.ToString(),
-                Image = portal.Images.GetImage("ClientSettings", new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage("ClientSettings", new Size(32, 32), MatchingRule.BestMatch),
                 Text = portal.Translation.GetTranslationText("ClientSettings"),
                 Action = async i => await OpenClientSettingsDialog(explorerController)
             };
@@ -152,7 +152,7 @@ namespace Nortavex.Business.Common.Explorer
             yield return new MainMenuActionItemInfo
             {
                 Key = changePasswordBusinessOnbjectInfo.ID.ToString(),
-                Image = portal.Images.GetImage(changePasswordBusinessOnbjectInfo.PictureKey, new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage(changePasswordBusinessOnbjectInfo.PictureKey, new Size(32, 32), MatchingRule.BestMatch),
                 Text = changePasswordBusinessOnbjectInfo.CurrentCaption,
                 Action = async i => await explorerController.CreateAndShowItem(changePasswordBusinessOnbjectInfo.ID)
             };
@@ -168,7 +168,7 @@ namespace Nortavex.Business.Common.Explorer
                 yield return new MainMenuActionItemInfo
                 {
                     Key = itemId.ToString(),
-                    Image = portal.Images.GetImage(emailAccountBusinessOnbjectInfo.PictureKey, new Size(32, 32), MatchingRule.Default),
+                    Image = portal.Images.GetImage(emailAccountBusinessOnbjectInfo.PictureKey, new Size(32, 32), MatchingRule.BestMatch),
                     Text = emailAccountBusinessOnbjectInfo.CurrentCaption,
                     Action = async i => await explorerController.OpenAndShowItem(itemId)
                 };
@@ -178,7 +178,7 @@ namespace Nortavex.Business.Common.Explorer
             yield return new MainMenuActionItemInfo
             {
                 Key = myTagsBusinessObjectInfo.ID.ToString(),
-                Image = portal.Images.GetImage(myTagsBusinessObjectInfo.PictureKey, new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage(myTagsBusinessObjectInfo.PictureKey, new Size(32, 32), MatchingRule.BestMatch),
                 Text = myTagsBusinessObjectInfo.CurrentCaption,
                 Action = async i => await explorerController.CreateAndShowItem(myTagsBusinessObjectInfo.ID)
             };
@@ -186,7 +186,7 @@ namespace Nortavex.Business.Common.Explorer
             yield return new MainMenuActionItemInfo
             {
                 Key = "ReleaseLicenseModules",
-                Image = portal.Images.GetImage("certificate", new Size(32, 32), MatchingRule.Default),
+                Image = portal.Images.GetImage("certificate", new Size(32, 32), MatchingRule.BestMatch),
                 Text = portal.Translation.GetTranslationText("ReleaseLicenseModules"),
                 Action = ReleaseLicenseModules
             };
@@ -198,7 +198,7 @@ namespace Nortavex.Business.Common.Explorer
                 yield return new MainMenuActionItemInfo
                 {
                     Key = "ChangeUserCompanySite",
-                    Image = this.portal.Images.GetImage("home", new Size(32, 32), MatchingRule.Default),
+                    Image = this.portal.Images.GetImage("home", new Size(32, 32), MatchingRule.BestMatch),
                     Text = this.portal.Translation.GetTranslationText("ChangeUserCompanySite"),
                     Action = async i => await ChangeUserCompanySite(i, explorerController.UserCompanySiteController)
                 };

@@ -77,12 +77,12 @@ namespace Nortavex.Business.Common.Explorer
             // below always find them.
             if (!this.item.Properties.Exists("Runtime_Selected_View_ID"))
             {
-                this.item.Properties.Add("Runtime_Selected_View_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.System, 0);
+                this.item.Properties.Add("Runtime_Selected_View_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             }
 
             if (!this.item.Properties.Exists("Runtime_View_GridFilterId"))
             {
-                this.item.Properties.Add("Runtime_View_GridFilterId", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.System, 0);
+                this.item.Properties.Add("Runtime_View_GridFilterId", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             }
 
             var selectedViewIdProperty = this.item.Properties["Runtime_Selected_View_ID"];
@@ -288,7 +288,7 @@ namespace Nortavex.Business.Common.Explorer
                         Id = tag.Id,
                         BusinessObjectId = tag.BusinessObjectId,
                         ParentId = tag.ParentId == 0 ? this.item.BusinessObject.ID : tag.ParentId,
-                        Image = this.item.Portal.Images.GetImage(imageName, new Size(16, 16), MatchingRule.Equal),
+                        Image = this.item.Portal.Images.GetImage(imageName, new Size(16, 16), MatchingRule.Exact),
                         Text = item.Portal.Cache.GetItemTextShort(tag.Id),
                         GridFilterId = filterId
                     };

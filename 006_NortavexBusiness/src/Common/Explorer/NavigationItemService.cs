@@ -749,7 +749,7 @@ namespace Nortavex.Business.Common.Explorer
 
         private BusinessItemLink GetBusinessItemLink(NavigationItemFolderInfo folder)
         {
-            var item = (BusinessSuiteBase)explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInReadMode);
+            var item = (BusinessSuiteBase)explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenReadOnly);
             try
             {
                 return item.CreateBusinessItemLink();

@@ -171,7 +171,7 @@ namespace Nortavex.Business.Common.HtmlTemplates
             if (replacements.TryGetValueAsId(key, out var id))
             {
                 return string.IsNullOrEmpty(format)
-                    ? businessItemTextService.Value.GetText(id, ItemCacheFormat.State, languageNumber)
+                    ? businessItemTextService.Value.GetText(id, ItemCacheFormat.Medium, languageNumber)
                     : businessItemTextService.Value.GetText(id, format, languageNumber);
             }
 

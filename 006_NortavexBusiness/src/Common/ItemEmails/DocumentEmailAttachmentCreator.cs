@@ -83,7 +83,7 @@ namespace Nortavex.Business.Common.ItemEmails
             {
                 // With no template, the name is the record type's medium text plus the item's
                 // large text, joined by a space.
-                fileName = portal.Cache.GetItemTextMedium(item.UniqueId.Boid) + " " + businessItemTextService.GetText(item.ID, ItemCacheFormat.ItemTextLarge);
+                fileName = portal.Cache.GetItemTextMedium(item.UniqueId.Boid) + " " + businessItemTextService.GetText(item.ID, ItemCacheFormat.Long);
             }
 
             // Truncation to 80 characters comes before ".pdf" is appended, so a name can reach 84

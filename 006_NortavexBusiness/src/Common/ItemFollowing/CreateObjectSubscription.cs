@@ -15,7 +15,7 @@ namespace Nortavex.Business.Common.ItemFollowing
         {
             base.OnPostServerEvent(se, ref cancel);
 
-            if (se.EventType != ServerEventEnum.AfterCreateAndUpdateEvents)
+            if (se.EventType != ServerEventEnum.CreateEvent && se.EventType != ServerEventEnum.UpdateEvent)
                 return;
 
             se.DataDictionary["UserCreateEventSubscription_BusinessObject_ID"] = Properties["UserCreateEventSubscription_BusinessObject_ID"].ValueAsInt64.ToString();

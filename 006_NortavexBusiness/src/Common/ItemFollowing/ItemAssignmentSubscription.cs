@@ -17,7 +17,7 @@ namespace Nortavex.Business.Common.ItemFollowing
 
             // Only create and update events carry the values. Deletes are handled in
             // OnPostServerDeleteEvent.
-            if (se.EventType != ServerEventEnum.AfterCreateAndUpdateEvents)
+            if (se.EventType != ServerEventEnum.CreateEvent && se.EventType != ServerEventEnum.UpdateEvent)
                 return;
 
             se.DataDictionary["UserItemAssignmentSubscription_Item_BusinessObject_ID"] = Properties["UserItemAssignmentSubscription_Item_BusinessObject_ID"].ValueAsInt64.ToString();

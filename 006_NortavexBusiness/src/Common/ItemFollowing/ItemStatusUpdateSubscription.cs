@@ -17,7 +17,7 @@ namespace Nortavex.Business.Common.ItemFollowing
 
             // Deletes take the separate static path below, which reads the values from the
             // database.
-            if (se.EventType != ServerEventEnum.AfterCreateAndUpdateEvents)
+            if (se.EventType != ServerEventEnum.CreateEvent && se.EventType != ServerEventEnum.UpdateEvent)
                 return;
 
             se.DataDictionary["UserItemStatusEventSubscription_Item_ID"] = Properties["UserItemStatusEventSubscription_Item_ID"].ValueAsInt64.ToString();

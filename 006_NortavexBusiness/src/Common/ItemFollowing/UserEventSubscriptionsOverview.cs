@@ -117,8 +117,8 @@ namespace Nortavex.Business.Common.ItemFollowing
             }
 
             var table = CreateSubscriptionsTreeGrid.InnerTable;
-            table.Columns.Add("Runtime_BusinessObject_ID", DataTypeEnum.LongInteger);
-            table.Columns.Add(EnabledColumnName, DataTypeEnum.Boolean);
+            table.Columns.Add("Runtime_BusinessObject_ID", DataTypeEnum.tLong);
+            table.Columns.Add(EnabledColumnName, DataTypeEnum.tBoolean);
 
             foreach (var boid in GetPossibleCreateSubscriptions())
             {
@@ -171,10 +171,10 @@ WHERE UserCreateEventSubscription_User_ID = {Portal.User.ID}";
             }
 
             var table = AssignmentSubscriptionsTreeGrid.InnerTable;
-            table.Columns.Add("Runtime_BusinessObject_ID", DataTypeEnum.LongInteger);
-            table.Columns.Add("Runtime_PropertyName", DataTypeEnum.String);
-            table.Columns.Add("Runtime_PropertyName_Caption", DataTypeEnum.String);
-            table.Columns.Add(EnabledColumnName, DataTypeEnum.Boolean);
+            table.Columns.Add("Runtime_BusinessObject_ID", DataTypeEnum.tLong);
+            table.Columns.Add("Runtime_PropertyName", DataTypeEnum.tString);
+            table.Columns.Add("Runtime_PropertyName_Caption", DataTypeEnum.tString);
+            table.Columns.Add(EnabledColumnName, DataTypeEnum.tBoolean);
 
             foreach (var entry in GetPossibleAssignmentSubscriptions())
             {

@@ -186,7 +186,7 @@ namespace Nortavex.Business.Common.UserNotifications
             {
                 // Recover mode is used so the comment can still be opened. The finally block
                 // closes it whether or not it turns out to be a Comment.
-                bItem = portal.OpenItem(itemId.Id, itemId.Boid, BusinessItem.OpenStyle.Recover);
+                bItem = portal.OpenItem(itemId.Id, itemId.Boid, BusinessItem.OpenStyle.Normal);
                 if (bItem is Comment comment)
                 {
                     using (var dbScript = portal.CreateDBScript())

@@ -182,7 +182,7 @@ UserNotification_Team_ID IN ({string.Join(",", teamIds)})
 		public async Task Close(long notificationId) {
 			// Closing stamps the Closed date rather than deleting the row, so closed notifications
 			// simply drop out of the active queries.
-			var item = Portal.OpenItem(notificationId, Constants.Common.Objects.UserNotification.Id, BusinessItem.OpenStyle.UpdateBOID);
+			var item = Portal.OpenItem(notificationId, Constants.Common.Objects.UserNotification.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try {
 				item.Properties["UserNotification_Closed"].Value = DateTime.Now;
 				item.SaveAndClose();

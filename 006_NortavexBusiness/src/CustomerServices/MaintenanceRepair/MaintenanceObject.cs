@@ -51,7 +51,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
 
         private Lazy<bool> isCommissioningDateReadOnlyLazy;
 
-        [CallableAction(CallableActionMode.Context)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void OpenServiceOccurrenceValidationWizard(ActionCallerInfo aci)
         {
             var wizard = (ServiceOccurrenceValidationWizard)aci.GetCallingBusinessItem().Portal
@@ -60,7 +60,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
             wizard.ShowDialog();
         }
 
-        [CallableAction(CallableActionMode.Context)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void CreateDepreciationTransactions(ActionCallerInfo aci)
         {
             MessageBoxButton messageBoxResult = MessageBoxButton.OK;
@@ -219,7 +219,7 @@ AND FinancialAccount_ItemSecurityActive = 1 AND NOT EXISTS (
             // client locale.
             if (UpdateValuationOnChangePropertyNames.Any(x => Properties[x].HasChanged))
             {
-                if (se.EventType == ServerEventEnum.Create || se.EventType == ServerEventEnum.Save)
+                if (se.EventType == ServerEventEnum.CreateEvent || se.EventType == ServerEventEnum.UpdateEvent)
                 {
                     se.DataDictionary[Constants.CustomerServices.PropertyNames.MaintenanceObject.Input.InvestmentAmountCC] = InputInvestmentAmount.ToString(System.Globalization.CultureInfo.InvariantCulture);
                 }

@@ -169,8 +169,8 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
 
             // Runtime-only properties. They are added before the edit-mode return, so they exist
             // in every mode that later code reads.
-            var propertyIsPermanently = Properties.Add(PropertyNameForIsPermanently, BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeBoolean);
-            var propertyCountOfOccurrences = Properties.Add(PropertyNameForCountOfOccurrences, BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeInt);
+            var propertyIsPermanently = Properties.Add(PropertyNameForIsPermanently, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean);
+            var propertyCountOfOccurrences = Properties.Add(PropertyNameForCountOfOccurrences, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger);
 
             if (EnteringEditmode)
             {
@@ -393,7 +393,7 @@ WHERE [MaintenanceServiceOccurrence_MaintenanceObjectService_ID] = {0}", ID);
                 return;
             }
 
-            var service = Portal.OpenItem(property.ValueAsInt64, BusinessItem.OpenStyle.OpenForBrowsingOnly);
+            var service = Portal.OpenItem(property.ValueAsInt64, BusinessItem.OpenStyle.OpenReadOnly);
             try
             {
                 Properties[PropertyNameForPatternDimensionId].Value = service.Properties[PropertyNameForServicePatternDimensionId].Value;

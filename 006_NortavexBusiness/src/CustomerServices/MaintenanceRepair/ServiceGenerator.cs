@@ -143,7 +143,7 @@ VALUES(
 
                 // The order is reopened after the commit because the workflow needs the stored
                 // item. The outer finally closes whichever instance is current.
-                biServiceOrder = (SupportRequest)portal.OpenItem(biServiceOrder.GUID, BusinessItem.OpenStyle.OpenEdit);
+                biServiceOrder = (SupportRequest)portal.OpenItem(biServiceOrder.GUID, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     biServiceOrder.CreateSupportRequestWorkflowIfNeeded();

@@ -26,8 +26,8 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
 			base.OnCreate();
 			// Read-only runtime fields, filled after layout by UpdateRuntimePropertiesAsync, never
 			// from stored data.
-			Properties.Add(MaintenanceObjectPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, PropertyInfo.ContentType.String, 0);
-			Properties.Add(MaintenanceServicePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, PropertyInfo.ContentType.String, 0);
+			Properties.Add(MaintenanceObjectPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add(MaintenanceServicePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
 		}
 
 		protected override void OnLayoutComplete()

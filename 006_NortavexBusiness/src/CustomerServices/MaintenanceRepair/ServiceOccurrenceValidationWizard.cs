@@ -51,12 +51,12 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
 		{
 			base.OnCreate();
 
-			Properties.Add(StartDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, PropertyInfo.ContentType.Normal, 0).Value = DateTime.Today;
+			Properties.Add(StartDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0).Value = DateTime.Today;
 			// The default range runs from today for the number of days held in the
 			// ScheduleServiceMaxDays registry value.
-			Properties.Add(EndDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, PropertyInfo.ContentType.Normal, 0).Value = DateTime.Today.AddDays(Nortavex.Business.Constants.CustomerServices.Registry.ScheduleServiceMaxDays.Value);
-			Properties.Add(ShowOnlyMissingOccurrencesPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.Normal, 0);
-			Properties.Add(EditIsCheckedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.Normal, 0);
+			Properties.Add(EndDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0).Value = DateTime.Today.AddDays(Nortavex.Business.Constants.CustomerServices.Registry.ScheduleServiceMaxDays.Value);
+			Properties.Add(ShowOnlyMissingOccurrencesPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add(EditIsCheckedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
 		}
 
 		protected override void OnLayoutComplete()
@@ -145,7 +145,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
 			maintenanceObjectIds.AddRange(ids);
 		}
 
-		[CallableAction(CallableActionMode.Execute)]
+		[CallableAction(CallableActionMode.None)]
 		public async void GenerateMissingOccurrences()
 		{
 			// The rows are captured before the background process runs, so later grid edits do not
@@ -167,7 +167,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
 			{
 				IsAutoDispose = true,
 				IsAllowCancel = true,
-				KeepOpenOptions = BackgroundProcessKeepOpenOptions.HandleCompleteErrors | BackgroundProcessKeepOpenOptions.HandleInfo
+				KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed | BackgroundProcessKeepOpenOptions.KeepOpenCompletedSuccess
 			}, (backgroundProcess, i) =>
 			{
 				var count = serviceOccurrences.Count();

@@ -328,7 +328,7 @@ namespace Nortavex.Business.CustomerServices.Rental
                 wizard.CopyFromRentalObjectState(rentalObjectState);
                 // On cancel the method returns null without saving the new state; callers must
                 // handle the null, for example with the null-conditional call in OnControlEvent.
-                if (wizard.ShowDialog() != BusinessItem.BW2DialogResult.PressedOK)
+                if (wizard.ShowDialog() != BusinessItem.BW2DialogResult.OK)
                     return null;
                 wizard.CopyToRentalObjectState(rentalObjectState);
             }

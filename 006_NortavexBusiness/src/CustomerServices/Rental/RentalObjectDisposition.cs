@@ -305,7 +305,7 @@ namespace Nortavex.Business.CustomerServices.Rental
 
         protected virtual void ChangeRentalNote(RentalObjectUsageInfo rentalNote)
         {
-            var note = OpenTypedItem<RentalNote>(rentalNote.Id, BusinessItem.OpenStyle.Modify);
+            var note = OpenTypedItem<RentalNote>(rentalNote.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 var editStatusId = note.EditStatusId;

@@ -36,7 +36,7 @@ namespace Nortavex.Business.CustomerServices.Rental
                 // case, so "item_" is skipped too.
                 if (!propertyInfo.Name.StartsWith(SystemTablePrefix, StringComparison.InvariantCultureIgnoreCase))
                 {
-                    Properties.Add(propertyInfo.Name, propertyInfo.DataType, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Unknown, 0);
+                    Properties.Add(propertyInfo.Name, propertyInfo.DataType, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
                 }
             }
 

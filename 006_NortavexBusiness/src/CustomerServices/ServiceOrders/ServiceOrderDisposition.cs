@@ -295,7 +295,7 @@ WHERE
 
         protected virtual void ChangeServiceOrder(ServiceOrderInfo serviceOrder)
         {
-            var item = portal.OpenItem(serviceOrder.Id, BusinessItem.OpenStyle.ForUpdate);
+            var item = portal.OpenItem(serviceOrder.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 //Correct start date

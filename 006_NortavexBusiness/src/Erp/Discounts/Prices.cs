@@ -82,7 +82,7 @@ namespace Nortavex.Business.ERP.Discounts
 				{
 					dbs.AddBeginTransaction();
 					dbs.AddCommitAllTransactionsOnExecute();
-					price = (Price)portal.OpenItem(id, BusinessItem.OpenStyle.OpenToUpdate);
+					price = (Price)portal.OpenItem(id, BusinessItem.OpenStyle.OpenForWrite);
 					price.UpdatePriceToDbscript(dbs, updatePriceParameters);
 					price.CloseToDBScript(dbs);
 					dbs.Execute();
@@ -170,7 +170,7 @@ AND Discount_ID IN ({string.Join(", ", ids)})";
 
 	public class PurchasePrice : Price
 	{
-		[CallableAction(CallableActionMode.CallProcessor)]
+		[CallableAction(CallableActionMode.SharedAction)]
 		public static void UpdatePurchasePrice(ActionCallerInfo aci)
 		{
 			UpdatePrice(aci, Constants.Products.Objects.UpdatePurchasePricesWizard);
@@ -194,7 +194,7 @@ AND Discount_ID IN ({string.Join(", ", ids)})";
 
 	public class SalesPrice : Price
 	{
-		[CallableAction(CallableActionMode.CallProcessor)]
+		[CallableAction(CallableActionMode.SharedAction)]
 		public static void UpdateSalesPrice(ActionCallerInfo aci)
 		{
 			UpdatePrice(aci, Constants.Products.Objects.UpdateSalesPricesWizard);
@@ -330,8 +330,8 @@ AND Discount_ID IN ({string.Join(", ", ids)})";
 		{
 			base.OnCreate();
 			Properties.Add("Runtime_Discount_SynchronizeDiscounts",
-				BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true,
-				PropertyInfo.ContentType.NormalText, 0);
+				BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true,
+				PropertyInfo.ContentType.ctNormal, 0);
 
 			// Creates the fields Runtime_Discount_Discount01 to 05, matching the names read in
 			// GetUpdatePriceParameters. The minimum of -100 keeps a reduced price from going
@@ -339,15 +339,15 @@ AND Discount_ID IN ({string.Join(", ", ids)})";
 			for (int i = 1; i < 6; i++)
 			{
 				var property = Properties.Add($"Runtime_Discount_Discount0{i}",
-					BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Double, true,
-					PropertyInfo.ContentType.NormalText, 0);
+					BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true,
+					PropertyInfo.ContentType.ctNormal, 0);
 				property.MinValue = (-100).ToString();
 			}
 			
-			var validFromProperty = Properties.Add("Runtime_Discount_ValidFrom", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Date, true, PropertyInfo.ContentType.NormalText, 0);
-			Properties.Add("Runtime_Discount_ValidUntil", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Date, true, PropertyInfo.ContentType.NormalText, 0);
-			Properties.Add("Runtime_UpdatePriceWizard_Mode", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true,
-				PropertyInfo.ContentType.NormalText, 0).SetListItemsFromEnum(typeof(UpdatePriceMode));
+			var validFromProperty = Properties.Add("Runtime_Discount_ValidFrom", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add("Runtime_Discount_ValidUntil", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add("Runtime_UpdatePriceWizard_Mode", BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true,
+				PropertyInfo.ContentType.ctNormal, 0).SetListItemsFromEnum(typeof(UpdatePriceMode));
 
 			// The start date defaults to today, the earliest date that AssertValidFromValue
 			// accepts.

@@ -59,7 +59,7 @@ namespace Nortavex.Business.Erp.RoutePlans
 
         protected abstract Table[] GetWaypointsTables();
 
-        [CallableAction(CallableActionMode.Instance)]
+        [CallableAction(CallableActionMode.None)]
         public void ShowOnGoogleMap()
         {
             var documentAccountsTables = GetWaypointsTables();

@@ -23,13 +23,13 @@ namespace Nortavex.Business.ERP.SalesTargets
         protected override void OnCreate()
         {
             base.OnCreate();
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_DateFrom, BusinessPropertyDataTypeEnum.DateTime, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 );
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_DateTo, BusinessPropertyDataTypeEnum.DateTime, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 );
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_AggregateByEmployee, BusinessPropertyDataTypeEnum.Boolean, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 );
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_DateFrom, BusinessPropertyDataTypeEnum.tDate, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 );
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_DateTo, BusinessPropertyDataTypeEnum.tDate, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 );
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_AggregateByEmployee, BusinessPropertyDataTypeEnum.tBoolean, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 );
 
             // Browsing this filter opens the employees group, so only personnel records can be
             // picked.
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_Personnel_ID, BusinessPropertyDataTypeEnum.Int64, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 ).BrowseGUID = Constants.Organization.Groups.Employees.Guid;
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_Personnel_ID, BusinessPropertyDataTypeEnum.tInteger, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 ).BrowseGUID = Constants.Organization.Groups.Employees.Guid;
             
             // Runs after the runtime properties are added, and it only acts while ID is 0.
             SetDefaultValues();

@@ -29,9 +29,9 @@ namespace Nortavex.Business.ERP.SalesTargets
         protected override void OnCreate()
         {
             base.OnCreate();
-            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Long, true, 0, 0);
-            Properties.Add("Runtime_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, 0, 0);
-            Properties.Add("Runtime_DateTo", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, 0, 0);
+            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, 0, 0);
+            Properties.Add("Runtime_DateFrom", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, 0, 0);
+            Properties.Add("Runtime_DateTo", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, 0, 0);
             if (Parent == null || Parent == null || Parent.BusinessObject.ID != Constants.Sales.Objects.SalesTarget.Id)
             {
                 return;
@@ -150,7 +150,7 @@ namespace Nortavex.Business.ERP.SalesTargets
             {
                 return;
             }
-            MessageBoxButton button = MessageBoxButton.None;
+            MessageBoxButton button = MessageBoxButton.OK;
             // Offers only active standard variants that are not already assigned to any item of
             // the same sales target, so a variant belongs to at most one item per target.
             string sql = "[{SQLTemplate.ProductsVariants.WhereStandard}] \r\n" +

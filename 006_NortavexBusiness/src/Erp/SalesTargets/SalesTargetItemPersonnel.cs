@@ -23,9 +23,9 @@ namespace Nortavex.Business.ERP.SalesTargets
         protected override void OnCreate()
         {
             base.OnCreate();
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_Currency_ID, BusinessPropertyDataTypeEnum.Int64, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 );
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_DateFrom, BusinessPropertyDataTypeEnum.DateTime, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 );
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_DateTo, BusinessPropertyDataTypeEnum.DateTime, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 );
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_Currency_ID, BusinessPropertyDataTypeEnum.tInteger, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 );
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_DateFrom, BusinessPropertyDataTypeEnum.tDate, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 );
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_DateTo, BusinessPropertyDataTypeEnum.tDate, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 );
 
             // Without a sales target item as parent, the runtime fields and dates stay at their
             // defaults. In that case every month can end up read-only in OnLayout.

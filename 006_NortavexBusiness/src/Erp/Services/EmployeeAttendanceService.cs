@@ -55,7 +55,7 @@ namespace Nortavex.Business.ERP.Services
                 throw new InvalidOperationException("Attendance timer is not running");
             }
 
-            var item = Portal.OpenItem(attendanceInfo.Id, Constants.CustomerServices.Objects.EmployeeAttendanceTime.Id, BusinessItem.OpenStyle.OpenForEdit);
+            var item = Portal.OpenItem(attendanceInfo.Id, Constants.CustomerServices.Objects.EmployeeAttendanceTime.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 var attendanceTime = (EmployeeAttendanceTime)item;

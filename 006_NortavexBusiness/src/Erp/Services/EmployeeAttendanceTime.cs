@@ -149,8 +149,8 @@ AND EmployeeAttendanceTime_ID <> {this.ID}");
 
         protected override void OnPostServerEvent(PostServerEventStructure se, ref bool cancel)
         {
-            if (se.EventType == ServerEventEnum.SERVEREVENT_ITEM_STOREDXML ||
-                se.EventType == ServerEventEnum.SERVEREVENT_ITEM_STORED)
+            if (se.EventType == ServerEventEnum.UpdateEvent ||
+                se.EventType == ServerEventEnum.UpdateEvent)
             {
                 se.DataDictionary.Add(EmployeePropertyName, EmployeeId.ToString());
                 // A record counts as finished only when it has a positive duration.

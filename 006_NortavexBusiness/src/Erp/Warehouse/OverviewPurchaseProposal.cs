@@ -50,16 +50,16 @@ namespace Nortavex.Business.ERP.Warehouse
             
             // The "---" entries place separators between the menu groups. The order of these calls
             // sets the order of the context menu.
-            AddMenuItemController("Release", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.Hidden);
+            AddMenuItemController("Release", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.None);
 
-            AddMenuItemController("ExpandSelection", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
+            AddMenuItemController("ExpandSelection", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
 
-            AddMenuItemController("AssignSupplier", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectDependsOnGridEditable);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
+            AddMenuItemController("AssignSupplier", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenuIfEnabled);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
 
-            AddMenuItemController("AssignWarehouse", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectDependsOnGridEditable);
+            AddMenuItemController("AssignWarehouse", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenuIfEnabled);
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)

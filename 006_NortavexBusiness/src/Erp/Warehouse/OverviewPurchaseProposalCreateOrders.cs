@@ -29,13 +29,13 @@ namespace Nortavex.Business.ERP.Warehouse
         {
             base.OnCreate();
 
-            AddMenuItemController("Editing", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.Hidden);
+            AddMenuItemController("Editing", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.None);
 
-            AddMenuItemController("ExpandSelection", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.Hidden);
+            AddMenuItemController("ExpandSelection", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.None);
 
-            AddMenuItemController("CreateOrder", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
+            AddMenuItemController("CreateOrder", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)
@@ -148,7 +148,7 @@ namespace Nortavex.Business.ERP.Warehouse
 
                                 orderline.SaveAndCloseToDBScript(dbs);
 
-                                var pvdi = order.OpenItem(t.GetValueAsInt64(ix, "ProductVariantDemandItem_ID"), BusinessItem.OpenStyle.NoCache);
+                                var pvdi = order.OpenItem(t.GetValueAsInt64(ix, "ProductVariantDemandItem_ID"), BusinessItem.OpenStyle.Normal);
                                 try
                                 {
                                     pvdi.Properties["ProductVariantDemandItem_Status_Dimension_ID"].ManagedValue = Constants.Warehouse.Dimensions.DemandStatusOrdered.Id;

@@ -50,7 +50,7 @@ WHERE MaintenanceObject_ID = @4",
                 fixedAssetId);
             // The server event is queued in the same script, so it is posted only with this
             // update.
-            portal.PostServerEvent(dbs, ServerEventEnum.UpdateModule, fixedAssetId, MaintenanceObject.Id, 0x7fffffffffffffffL, 0x7fffffffffffffffL, "", "");
+            portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, fixedAssetId, MaintenanceObject.Id, 0x7fffffffffffffffL, 0x7fffffffffffffffL, "", "");
         }
     }
 }

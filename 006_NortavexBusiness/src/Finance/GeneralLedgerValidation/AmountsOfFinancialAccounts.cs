@@ -33,8 +33,8 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             base.OnCreate();
 
             // A single shared property acts as the cell editor for every row of the grid.
-            Properties.Add(ValidationBalanceAmountPropertyKey, BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, true, PropertyInfo.ContentType.Normal);
-            Properties.Add(ChartOfAccountsIdPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.ID, true, PropertyInfo.ContentType.Normal);
+            Properties.Add(ValidationBalanceAmountPropertyKey, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true, PropertyInfo.ContentType.ctNormal);
+            Properties.Add(ChartOfAccountsIdPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tID, true, PropertyInfo.ContentType.ctNormal);
         }
 
         BusinessProperty BalanceEditProperty => Properties[ValidationBalanceAmountPropertyKey];

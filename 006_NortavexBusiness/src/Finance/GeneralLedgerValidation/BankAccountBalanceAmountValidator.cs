@@ -71,7 +71,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             {
                 // Adds a column that HasDifferentBalance fills with the calculated balance, so the
                 // details view can show both amounts side by side.
-                validationData.Columns.Add(CalculatedBalanceAmountColumnName, DataTypeEnum.Decimal);
+                validationData.Columns.Add(CalculatedBalanceAmountColumnName, DataTypeEnum.tDecimal);
                 return validationData;
             }
         }

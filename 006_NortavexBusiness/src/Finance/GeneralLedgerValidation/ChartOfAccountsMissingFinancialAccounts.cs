@@ -29,14 +29,14 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             base.OnCreate();
             // All period, company and chart values start at zero and are expected to be set by the
             // caller before the grid refreshes; the query uses them as they stand.
-            Properties.Add("Runtime_AccountChart_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_BalanceSheetSaldo", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_IncomeStatementSaldo", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_SaldoDifference", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_StartDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_EndDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_CompanyID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Default, 0);
+            Properties.Add("Runtime_AccountChart_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_BalanceSheetSaldo", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_IncomeStatementSaldo", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_SaldoDifference", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_StartDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_EndDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_CompanyID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             // The currency defaults to the base currency of the currency calculator, matching the
             // _BC sums taken from AmountCC.
             Properties["Runtime_Currency_ID"].Value = ContainerFactory.GetItem<ICurrencyCalculator>().BaseCurrency.Id;
@@ -139,7 +139,7 @@ WHERE
             {
                 // Opens the chart whose ID is used in the query, so the user edits the same chart
                 // that was checked.
-                OpenItem(Properties["Runtime_AccountChart_Dimension_ID"].ValueAsInt64, Constants.Finance.Objects.ChartOfAccounts.Id, BusinessItem.OpenStyle.Default).Show();
+                OpenItem(Properties["Runtime_AccountChart_Dimension_ID"].ValueAsInt64, Constants.Finance.Objects.ChartOfAccounts.Id, BusinessItem.OpenStyle.Normal).Show();
                 return;
             }
         }

@@ -121,13 +121,13 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         private Table CreateDetailTable()
         {
             var tb = new Table();
-            tb.Columns.Add("FinancialAccount_Code", DataTypeEnum.String);
-            tb.Columns.Add("FinancialAccount_ID", DataTypeEnum.String);
-            tb.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.String);
-            tb.Columns.Add("FinancialAccount_Saldo", DataTypeEnum.Currency);
-            tb.Columns.Add("FinancialAccount_Saldo_BC", DataTypeEnum.Currency);
-            tb.Columns.Add("FinancialDocumentItem_CurrencyExchangeRate", DataTypeEnum.Currency);
-            tb.Columns.Add("FinancialAccount_CalculatedExchangeRate", DataTypeEnum.Currency);
+            tb.Columns.Add("FinancialAccount_Code", DataTypeEnum.tString);
+            tb.Columns.Add("FinancialAccount_ID", DataTypeEnum.tString);
+            tb.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.tString);
+            tb.Columns.Add("FinancialAccount_Saldo", DataTypeEnum.tDecimal);
+            tb.Columns.Add("FinancialAccount_Saldo_BC", DataTypeEnum.tDecimal);
+            tb.Columns.Add("FinancialDocumentItem_CurrencyExchangeRate", DataTypeEnum.tDecimal);
+            tb.Columns.Add("FinancialAccount_CalculatedExchangeRate", DataTypeEnum.tDecimal);
 
             return tb;
         }

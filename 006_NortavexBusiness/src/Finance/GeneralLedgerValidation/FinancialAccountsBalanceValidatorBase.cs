@@ -209,9 +209,9 @@ AND ({8})"
         private Table CreateDetailsTable(List<(long financialAccountId, decimal saldo, long currencyId)> nonZeroBalances)
         {
             Table tb = new Table();
-            tb.Columns.Add("FinancialAccount_ID", DataTypeEnum.Int64);
-            tb.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.Int64);
-            tb.Columns.Add("FinancialAccount_Saldo", DataTypeEnum.Decimal);
+            tb.Columns.Add("FinancialAccount_ID", DataTypeEnum.tLong);
+            tb.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.tLong);
+            tb.Columns.Add("FinancialAccount_Saldo", DataTypeEnum.tDecimal);
             
             nonZeroBalances.ForEach(x => AddTableRow(tb, x));
             return tb;

@@ -43,13 +43,13 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         protected override void OnCreate()
         {
             base.OnCreate();
-            Properties.Add(StartDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.Date, isMofifiable: true);
-            Properties.Add(EndDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.Date, isMofifiable: true);
-            var companyId = Properties.Add(CompanyIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.Key,
+            Properties.Add(StartDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, isMofifiable: true);
+            Properties.Add(EndDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, isMofifiable: true);
+            var companyId = Properties.Add(CompanyIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tID,
                 isMofifiable: true);
             companyId.BrowseGUID = Company.Guid;
             companyId.UserValidationRuleSQL = "[{SQLTemplate.Company.WhereAllowROLE(ROLE=Financials)}]";
-            Properties.Add(ChartOfAccountIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.Key,
+            Properties.Add(ChartOfAccountIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tID,
                     isMofifiable: true)
                 .BrowseGUID = Constants.Finance.Objects.ChartOfAccounts.Guid;
         }
@@ -173,7 +173,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             UserSettings.SetValue(StartDateProperty, Properties[StartDateProperty].ValueAsDateTime);
             UserSettings.SetValue(EndDateProperty, Properties[EndDateProperty].ValueAsDateTime);
             var table = new Table();
-            table.Columns.Add("StepId", DataTypeEnum.String);
+            table.Columns.Add("StepId", DataTypeEnum.tString);
             var ids = validationStepsTreeGreed.GetSelectedIDs();
             for (int i = 0; i < ids.Length; i++)
             {

@@ -31,11 +31,11 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         {
             base.OnCreate();
 
-            Properties.Add("Runtime_CompanyID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_StartDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_EndDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_TransferDebtors", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_TransferCreditors", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.Default, 0);
+            Properties.Add("Runtime_CompanyID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_StartDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_EndDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_TransferDebtors", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_TransferCreditors", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
 
             Menus.Add("Transfer", "Transfer", "filetransfer", "");
         }
@@ -113,7 +113,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 Title = GetCaptionByKey("FinancialTransferDocument"),
                 IsAllowCancel = true,
                 IsAskOnCancel = true,
-                KeepOpenOptions = BackgroundProcessKeepOpenOptions.Error | BackgroundProcessKeepOpenOptions.Fatal
+                KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed | BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed
             };
 
             this.ExecuteAsBackgroundProcess(bgpSettings, (backgroundProcess) =>

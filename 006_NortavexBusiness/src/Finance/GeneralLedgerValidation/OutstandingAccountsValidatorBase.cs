@@ -98,13 +98,13 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         private Table CreateDifferentBalanceTable()
         {
             var differentBalanceTable = new Table();
-            differentBalanceTable.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.Integer);
-            differentBalanceTable.Columns.Add("FinancialAccount_Code", DataTypeEnum.String);
-            differentBalanceTable.Columns.Add("FinancialAccount_ID", DataTypeEnum.Integer);
-            differentBalanceTable.Columns.Add("FinancialAccount_Balance", DataTypeEnum.Decimal);
-            differentBalanceTable.Columns.Add("Outstanding_Balance", DataTypeEnum.Decimal);
-            differentBalanceTable.Columns.Add("Difference", DataTypeEnum.Decimal);
-            differentBalanceTable.Columns.Add("LastDifference", DataTypeEnum.Date);
+            differentBalanceTable.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.tInteger);
+            differentBalanceTable.Columns.Add("FinancialAccount_Code", DataTypeEnum.tString);
+            differentBalanceTable.Columns.Add("FinancialAccount_ID", DataTypeEnum.tInteger);
+            differentBalanceTable.Columns.Add("FinancialAccount_Balance", DataTypeEnum.tDecimal);
+            differentBalanceTable.Columns.Add("Outstanding_Balance", DataTypeEnum.tDecimal);
+            differentBalanceTable.Columns.Add("Difference", DataTypeEnum.tDecimal);
+            differentBalanceTable.Columns.Add("LastDifference", DataTypeEnum.tDate);
             return differentBalanceTable;
         }
 

@@ -69,7 +69,7 @@ namespace Nortavex.Business.Finance.Jobs
             }
             catch (BW2CancelledException)
             {
-                Status = ResultCode.Cancelled;
+                Status = ResultCode.Interrupted;
             }
             catch (System.Exception e)
             {

@@ -16,7 +16,7 @@ namespace Nortavex.Business.Finance.PostingPeriod
             base.OnCreate();
 
             Properties.Add(BookingLimitationFieldName,
-                BusinessProperty.BusinessPropertyDataTypeEnum.InfoCombination, true, PropertyInfo.ContentType.Normal);
+                BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal);
 
             // The field stays empty when there is no parent or either date property is missing. It
             // is still made read-only below.

@@ -91,7 +91,7 @@ namespace Nortavex.Business.Finance.Processing
 
             // Opened for edit outside the try, so a failure to open propagates out of the catch in
             // Process and escapes it.
-            var bo = Portal.OpenItem(item.FinancialStatementItemId, BusinessItem.OpenStyle.Edit, null);
+            var bo = Portal.OpenItem(item.FinancialStatementItemId, BusinessItem.OpenStyle.OpenForWrite, null);
             try
             {
                 string message = bo.Properties["FinancialStatementItem_ErrorMessage"].ValueAsString;

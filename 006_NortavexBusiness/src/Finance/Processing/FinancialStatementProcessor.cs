@@ -35,7 +35,7 @@ namespace Nortavex.Business.Finance.Processing
             if (rows.Any())
             {
                 var statementText = Nortavex.ContainerFactory.GetItem<IBusinessItemTextService>()
-                    .GetText(statementUniqueId.Id, ItemCacheFormat.Full);
+                    .GetText(statementUniqueId.Id, ItemCacheFormat.Long);
                 var processor = new AutomaticProcessor(Portal);
 
                 var progress = 0;

@@ -140,7 +140,7 @@ namespace Nortavex.Business.Finance.StatusReport
             }
 
             var link = new BusinessItemLink(paymentOrderId, null);
-            var text = businessItemTextService.GetText(paymentOrderId.Id, OblaTec.BW2Browser.ItemCacheFormat.Embossed);
+            var text = businessItemTextService.GetText(paymentOrderId.Id, OblaTec.BW2Browser.ItemCacheFormat.Medium);
 
             // The {type:medium} placeholder is filled from the Boid below and names the item type;
             // link and text are joined into the raw template string as they are.

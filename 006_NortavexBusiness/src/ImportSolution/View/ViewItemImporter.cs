@@ -193,17 +193,17 @@ WHERE View_Parent_View_ID = {id}");
 			var propertyInfo = info.PropertyInfos[name];
 			switch (propertyInfo.DataType)
 			{
-				case BusinessPropertyDataTypeEnum.Decimal:
+				case BusinessPropertyDataTypeEnum.tDecimal:
 					return Convert.ToDecimal(value).ToString(CultureInfo.InvariantCulture);
-				case BusinessPropertyDataTypeEnum.Boolean:
+				case BusinessPropertyDataTypeEnum.tBoolean:
 					return Convert.ToBoolean(value) ? "1" : "0";
-				case BusinessPropertyDataTypeEnum.DateTime:
+				case BusinessPropertyDataTypeEnum.tDate:
 					DateTime dt = Convert.ToDateTime(value);
 					// A default DateTime is stored as NULL rather than as the minimum date.
 					return dt == default(DateTime) ? "NULL" : portal.DBHelper.GetTimeStamp(dt, DateFormat.GeneralDate);
-				case BusinessPropertyDataTypeEnum.String:
+				case BusinessPropertyDataTypeEnum.tString:
 					return "'" + value.ToString().Replace("'", "''") + "'";
-				case BusinessPropertyDataTypeEnum.Guid:
+				case BusinessPropertyDataTypeEnum.tGUID:
 					Guid guid;
 					// An unparsable guid becomes NULL rather than failing the import.
 					if (!Guid.TryParse(value.ToString(), out guid))
@@ -211,8 +211,7 @@ WHERE View_Parent_View_ID = {id}");
 						return "NULL";
 					}
 					return $"'{guid}'";
-				case BusinessPropertyDataTypeEnum.Integer:
-				case BusinessPropertyDataTypeEnum.Long:
+				case BusinessPropertyDataTypeEnum.tInteger:
 					return value.ToString();
 				default:
 					throw new NotSupportedException($"The type [{propertyInfo.DataType}] of data is not supported for import of Views!");

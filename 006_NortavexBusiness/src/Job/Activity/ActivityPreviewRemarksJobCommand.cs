@@ -67,7 +67,7 @@ WHERE
             catch (BW2CancelledException)
             {
                 this.Portal.Trace.Log("Job has been cancelled", this);
-                this.Status = ResultCode.cancelled;
+                this.Status = ResultCode.Interrupted;
             }
             catch (Exception exception)
             {

@@ -44,11 +44,11 @@ namespace Nortavex.Business.Job.Activity
                 this.UpdateJob("Finished", -1, -1, -1, -1, JobNotificationIcon.ID.OK);
                 // A failed run is also rescheduled, but Status is left unset in that path.
                 this.RescheduleFromNow = GetDefaultRescheduleTime();
-                this.Status = JobCommandBase.ResultCode.success;
+                this.Status = JobCommandBase.ResultCode.Completed;
             }
             catch (BW2JobCancelledException)
             {
-                this.Status = JobCommandBase.ResultCode.cancelled;
+                this.Status = JobCommandBase.ResultCode.Interrupted;
             }
             catch (Exception exception)
             {

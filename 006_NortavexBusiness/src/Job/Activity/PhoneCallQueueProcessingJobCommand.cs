@@ -32,7 +32,7 @@ namespace Nortavex.Business.Job.Activity
             catch (BW2CancelledException)
             {
                 this.Portal.Trace.Log("Job has been cancelled.", this);
-                this.Status = ResultCode.cancelled;
+                this.Status = ResultCode.Interrupted;
             }
             catch (Exception exception)
             {

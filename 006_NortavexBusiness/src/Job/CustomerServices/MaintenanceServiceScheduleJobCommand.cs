@@ -103,7 +103,7 @@ namespace Nortavex.Business.Job.CustomerServices
          }
          catch (BW2JobCancelledException)
          {
-            this.Status = ResultCode.Cancelled;
+            this.Status = ResultCode.Interrupted;
          }
          catch (Exception ex)
          {
@@ -117,7 +117,7 @@ namespace Nortavex.Business.Job.CustomerServices
          finally
          {
             // A cancelled job is not rescheduled. Every other outcome, including errors, is.
-            if (this.Status != ResultCode.Cancelled)
+            if (this.Status != ResultCode.Interrupted)
             {
                this.RescheduleByConfiguration();
             }

@@ -71,7 +71,7 @@ namespace Nortavex.Business.Job.GeoCoding
          catch (BW2CancelledException)
          {
             this.Portal.Trace.Log("Job has been cancelled", this);
-            this.Status = ResultCode.Cancelled;
+            this.Status = ResultCode.Interrupted;
          }
          catch (Exception e)
          {
@@ -79,7 +79,7 @@ namespace Nortavex.Business.Job.GeoCoding
             UpdateJob("Geocoding failed. Job paused", 0, 0, 0, 0, JobNotificationIcon.ID.Warning);
             // On a provider error the request stays queued, and the job pauses for 15 minutes
             // before trying again.
-            this.Status = ResultCode.Paused;
+            this.Status = ResultCode.Scheduled;
             RescheduleFromNow = TimeSpan.FromMinutes(RescheduleDelayOnErrorMinutes);
          }
       }
@@ -89,7 +89,7 @@ namespace Nortavex.Business.Job.GeoCoding
          BusinessItem item = null;
          try
          {
-            item = Portal.OpenItem(id, BusinessItem.OpenStyle.Edit);
+            item = Portal.OpenItem(id, BusinessItem.OpenStyle.OpenForWrite);
             var iGeocodable = item as Business.Location.IGeocodable;
             if (!(item is Business.Location.IGeocodable))
             {

@@ -76,7 +76,7 @@ AND Activity_DatePendingSend < DATEADD(MINUTE, {UnsentEmailValidationTimeoutMinu
                 {
                     try
                     {
-                        mail = (Email) portal.OpenItem(id, BusinessItem.OpenStyle.OnlyDB);
+                        mail = (Email) portal.OpenItem(id, BusinessItem.OpenStyle.Normal);
                         // The icon dimension is checked again after opening because the mail may
                         // have left the outbox since the query ran. Such mails are skipped without
                         // being modified.

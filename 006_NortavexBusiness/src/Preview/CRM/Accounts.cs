@@ -222,7 +222,7 @@ namespace Nortavex.Business.Preview.CRM
             try
             {
                 accountItems = Portal.OpenItems(migratedAccounts.Keys.Select(c => c.Id).ToArray(), migratedAccounts.Keys.Select(c => c.Boid).ToArray(),
-                    BusinessItem.OpenStyle.Edit);
+                    BusinessItem.OpenStyle.OpenForWrite);
                 using (var writer = Portal.CreateTransactionalDBScript())
                 {
                     writer.SuppressServerEvents = true;
@@ -255,7 +255,7 @@ namespace Nortavex.Business.Preview.CRM
             BusinessItem item = null;
             try
             {
-                item = Portal.OpenItem(account.Key.Id, BusinessItem.OpenStyle.Edit);
+                item = Portal.OpenItem(account.Key.Id, BusinessItem.OpenStyle.OpenForWrite);
                 using (var writer = Portal.CreateTransactionalDBScript())
                 {
                     writer.SuppressServerEvents = true;
@@ -281,7 +281,7 @@ namespace Nortavex.Business.Preview.CRM
         {
             var settings = new BackgroundProcessSettings
             {
-                KeepOpenOptions = BackgroundProcessKeepOpenOptions.OpenOnError | BackgroundProcessKeepOpenOptions.OpenOnAbort,
+                KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed | BackgroundProcessKeepOpenOptions.KeepOpenAfterCancel,
                 Title = GetCaptionByKey(MigrateActionKey)
             };
 
@@ -313,7 +313,7 @@ namespace Nortavex.Business.Preview.CRM
             this.ExecuteAsBackgroundProcess<IInteractive>(new BackgroundProcessSettings
             {
                 Title = ProgressTitleKey,
-                KeepOpenOptions = BackgroundProcessKeepOpenOptions.OpenOnError | BackgroundProcessKeepOpenOptions.OpenOnAbort, 
+                KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed | BackgroundProcessKeepOpenOptions.KeepOpenAfterCancel, 
                 IsAutoDispose = true,
                 IsAllowCancel = false
             }, ImportShopCustomers);

@@ -155,7 +155,7 @@ WHERE [Account_ID] = @selectedItemId",
                     Image = (Image)this.DataProvider.Portal.Images.GetImage(
                         "folder_saveto",
                         new Size(16, 16),
-                        ImageCache.MatchingRule.Equal),
+                        ImageCache.MatchingRule.Exact),
                 },
 
                 OpenSelectedItemCaption = new CaptionInfo
@@ -164,7 +164,7 @@ WHERE [Account_ID] = @selectedItemId",
                     Image = (Image)this.DataProvider.Portal.Images.GetImage(
                         "GenOpenDetails",
                         new Size(16, 16),
-                        ImageCache.MatchingRule.Equal),
+                        ImageCache.MatchingRule.Exact),
                 },
 
                 MakePhoneCallCaption = new CaptionInfo
@@ -173,7 +173,7 @@ WHERE [Account_ID] = @selectedItemId",
                     Image = (Image)this.DataProvider.Portal.Images.GetImage(
                         "phone",
                         new Size(16, 16),
-                        ImageCache.MatchingRule.Equal),
+                        ImageCache.MatchingRule.Exact),
                 },
 
                 SendEmailCaption = new CaptionInfo
@@ -182,7 +182,7 @@ WHERE [Account_ID] = @selectedItemId",
                     Image = (Image)this.DataProvider.Portal.Images.GetImage(
                         "mail",
                         new Size(16, 16),
-                        ImageCache.MatchingRule.Equal),
+                        ImageCache.MatchingRule.Exact),
                 },
 
                 VisitWebSiteCaption = new CaptionInfo
@@ -191,7 +191,7 @@ WHERE [Account_ID] = @selectedItemId",
                     Image = (Image)this.DataProvider.Portal.Images.GetImage(
                         "website",
                         new Size(16, 16),
-                        ImageCache.MatchingRule.Equal),
+                        ImageCache.MatchingRule.Exact),
                 },
 
                 Controller = this,
@@ -295,7 +295,7 @@ WHERE [Account_ID] = @selectedItemId",
             var businessItem = await Task.Run(() =>
             {
                 return this.DataProvider.Portal.OpenItem(
-                    model.SelectedItem.Id, BusinessItem.OpenStyle.OpenForSave);
+                    model.SelectedItem.Id, BusinessItem.OpenStyle.OpenForWrite);
             });
 
             try
@@ -394,7 +394,7 @@ WHERE [Account_ID] = @selectedItemId",
                 return this.DataProvider.Portal.OpenItem(
                     selectedItemId.Id,
                     selectedItemId.Boid,
-                    BusinessItem.OpenStyle.OpenForChange);
+                    BusinessItem.OpenStyle.OpenForWrite);
             });
 
             try
@@ -436,7 +436,7 @@ WHERE [Account_ID] = @selectedItemId",
                 return this.DataProvider.Portal.OpenItem(
                     selectedItemId.Id,
                     selectedItemId.Boid,
-                    BusinessItem.OpenStyle.OpenForChange);
+                    BusinessItem.OpenStyle.OpenForWrite);
             });
 
             try
@@ -537,11 +537,11 @@ WHERE [Account_ID] = @selectedItemId",
                 Email3 = table.GetValueAsString(0, "Account_Email3"),
                 Email4 = table.GetValueAsString(0, "Account_Email4"),
                 LanguageId = table.GetValueAsInt64(0, "Account_Language_Dimension_ID"),
-                SalesPersonnel = (salesPersonnelId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = salesPersonnelId, Name = this.businessItemTextService.GetText(salesPersonnelId, ItemCacheFormat.Description), },
-                SupportPersonnel = (supportPersonnelId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = supportPersonnelId, Name = this.businessItemTextService.GetText(supportPersonnelId, ItemCacheFormat.Description), },
-                PurchasePersonnel = (purchasePersonnelId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = purchasePersonnelId, Name = this.businessItemTextService.GetText(purchasePersonnelId, ItemCacheFormat.Description), },
-                PurchaseSupportPersonnel = (purchaseSupportPersonnelId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = purchaseSupportPersonnelId, Name = this.businessItemTextService.GetText(purchaseSupportPersonnelId, ItemCacheFormat.Description), },
-                ParentAccount = (parentAccountId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = parentAccountId, Name = this.businessItemTextService.GetText(parentAccountId, ItemCacheFormat.Description), },
+                SalesPersonnel = (salesPersonnelId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = salesPersonnelId, Name = this.businessItemTextService.GetText(salesPersonnelId, ItemCacheFormat.Medium), },
+                SupportPersonnel = (supportPersonnelId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = supportPersonnelId, Name = this.businessItemTextService.GetText(supportPersonnelId, ItemCacheFormat.Medium), },
+                PurchasePersonnel = (purchasePersonnelId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = purchasePersonnelId, Name = this.businessItemTextService.GetText(purchasePersonnelId, ItemCacheFormat.Medium), },
+                PurchaseSupportPersonnel = (purchaseSupportPersonnelId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = purchaseSupportPersonnelId, Name = this.businessItemTextService.GetText(purchaseSupportPersonnelId, ItemCacheFormat.Medium), },
+                ParentAccount = (parentAccountId == 0) ? (SelectableItemInfo?)null : new SelectableItemInfo { Id = parentAccountId, Name = this.businessItemTextService.GetText(parentAccountId, ItemCacheFormat.Medium), },
                 TerritoryId = table.GetValueAsInt64(0, "Account_Territory_Dimension_ID"),
                 TypeId = table.GetValueAsInt64(0, "Account_Type_Dimension_ID"),
                 SalesDiscountGroupId = table.GetValueAsInt64(0, "Account_Sales_DiscountGroup_Dimension_ID"),
@@ -564,7 +564,7 @@ WHERE [Account_ID] = @selectedItemId",
             var cachedIds = this.DataProvider.Portal.Cache.GetCachedIDs(boId);
 
             // List entries are named by Code, while picker selections use Description.
-            var pairs = this.businessItemTextService.GetItemsText(cachedIds, ItemCacheFormat.Code);
+            var pairs = this.businessItemTextService.GetItemsText(cachedIds, ItemCacheFormat.Short);
 
             selectableItems.AddRange(pairs.Select(i => new SelectableItemInfo { Id = i.Key, Name = i.Value, }));
 
@@ -610,7 +610,7 @@ WHERE [Account_ID] = @selectedItemId",
                 return new SelectableItemInfo
                 {
                     Id = itemId,
-                    Name = businessItemTextService.GetText(itemId, ItemCacheFormat.Description),
+                    Name = businessItemTextService.GetText(itemId, ItemCacheFormat.Medium),
                 };
             }
 

@@ -62,7 +62,7 @@ namespace Nortavex.Business.Preview.ERP
             // run once started.
             this.ExecuteAsBackgroundProcess<IInteractive>(new BackgroundProcessSettings
             {
-                KeepOpenOptions = BackgroundProcessKeepOpenOptions.OpenInputLabel | BackgroundProcessKeepOpenOptions.CloseOutputLabel,
+                KeepOpenOptions = BackgroundProcessKeepOpenOptions.None | BackgroundProcessKeepOpenOptions.None,
                 IsAutoDispose = true,
                 IsAllowCancel = false
             }, (backgroundProcess, interactive) => ExportShopProducts(backgroundProcess, interactive));

@@ -157,15 +157,15 @@ WHERE SalesPaymentOrderItem_PaymentOrder_ID = @selectedItemId"
                                         Convert.ToInt64(row["PurchaseDocument_Flag_Dimension_ID"])),
                                 Number =
                                     businessItemTextService.GetText(Convert.ToInt64(row["PurchaseDocument_ID"]),
-                                        ItemCacheFormat.Description),
+                                        ItemCacheFormat.Medium),
                                 ReferenceDate = Convert.ToDateTime(row["PurchaseDocument_Date"]),
                                 Account =
                                     businessItemTextService.GetText(Convert.ToInt64(row["PurchaseDocument_Account_ID"]),
-                                        ItemCacheFormat.Description),
+                                        ItemCacheFormat.Medium),
                                 Amount = Convert.ToDecimal(row["PurchasePaymentOrderItem_Amount"]),
                                 InvoiceTotal = Convert.ToDecimal(row["PurchaseDocument_AmountTotal"]),
                                 CashDiscount = Convert.ToDecimal(row["PurchaseDocument_CashDiscount"]),
-                                Currency = businessItemTextService.GetText(Convert.ToInt64(row["PurchaseDocument_Currency_ID"]), ItemCacheFormat.Description),
+                                Currency = businessItemTextService.GetText(Convert.ToInt64(row["PurchaseDocument_Currency_ID"]), ItemCacheFormat.Medium),
                                 InstructionDate = Convert.ToDateTime(row["PurchasePaymentOrderItem_InstructionDate"]),
                                 PaymentDate = Convert.ToDateTime(row["PurchasePaymentOrderItem_PaymentDate"]),
                                 CurrencyRate = Convert.ToDecimal(row["PurchasePaymentOrderItem_CurrencyRate"]),
@@ -190,14 +190,14 @@ WHERE SalesPaymentOrderItem_PaymentOrder_ID = @selectedItemId"
                                         Convert.ToInt64(row["SalesDocument_Flag_Dimension_ID"])),
                                 Number =
                                     businessItemTextService.GetText(Convert.ToInt64(row["SalesDocument_ID"]),
-                                        ItemCacheFormat.Description),
+                                        ItemCacheFormat.Medium),
                                 ReferenceDate = Convert.ToDateTime(row["SalesDocument_Date"]),
                                 Account =
                                     businessItemTextService.GetText(Convert.ToInt64(row["SalesDocument_Account_ID"]),
-                                        ItemCacheFormat.Description),
+                                        ItemCacheFormat.Medium),
                                 Amount = Convert.ToDecimal(row["SalesPaymentOrderItem_Amount"]),
                                 InvoiceTotal = Convert.ToDecimal(row["SalesDocument_AmountTotal"]),
-                                Currency = businessItemTextService.GetText(Convert.ToInt64(row["SalesDocument_Currency_ID"]), ItemCacheFormat.Code),
+                                Currency = businessItemTextService.GetText(Convert.ToInt64(row["SalesDocument_Currency_ID"]), ItemCacheFormat.Short),
                                 InstructionDate = Convert.ToDateTime(row["SalesPaymentOrderItem_InstructionDate"]),
                                 PaymentDate = Convert.ToDateTime(row["SalesPaymentOrderItem_PaymentDate"]),
                                 CurrencyRate = Convert.ToDecimal(row["SalesPaymentOrderItem_CurrencyRate"]),
@@ -226,14 +226,14 @@ WHERE SalesPaymentOrderItem_PaymentOrder_ID = @selectedItemId"
             {
                 Bank = businessItemTextService.GetText(
                         Convert.ToInt64(headerRow["PaymentOrder_BankAccount_ID"]),
-                        ItemCacheFormat.CodeAndDescription),
+                        ItemCacheFormat.Long),
                 Caption = headerRow["PaymentOrder_Name"].ToString(),
                 Employee = businessItemTextService.GetText(
                     Convert.ToInt64(headerRow["PaymentOrder_Personnel_ID"]),
-                    ItemCacheFormat.Description),
+                    ItemCacheFormat.Medium),
                 Status = businessItemTextService.GetText(
                     Convert.ToInt64(headerRow["PaymentOrder_Status_Dimension_ID"]),
-                    ItemCacheFormat.Description),
+                    ItemCacheFormat.Medium),
                 Items = itemRows
                     .Select(ItemsSelectFuncs[paymentOrderType])
                     .ToList()

@@ -46,7 +46,7 @@ namespace Nortavex.Business.Preview.Sales
          this.ExecuteAsBackgroundProcess<IInteractive>(new BackgroundProcessSettings
          {
             Title = "SalesDocuments",
-            KeepOpenOptions = BackgroundProcessKeepOpenOptions.AllPages,
+            KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompleted,
             IsAutoDispose = true,
             IsAllowCancel = false
          }, ImportShopSalesDocuments);

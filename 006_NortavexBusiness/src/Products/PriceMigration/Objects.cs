@@ -124,7 +124,7 @@ namespace Nortavex.Business.Products.PriceMigration
                     dbs.AddCommitAllTransactionsOnExecute();
 
                     // Opened writeable because the sales fields are cleared and saved back.
-                    biProductVariant = portal.OpenItem(productVariantId, BusinessItem.OpenStyle.OpenWriteable);
+                    biProductVariant = portal.OpenItem(productVariantId, BusinessItem.OpenStyle.OpenForWrite);
                     SalesPrice salesPrice = loader.LoadSalesPrice(biProductVariant);
 
                     if (!salesPrice.Empty)
@@ -165,7 +165,7 @@ namespace Nortavex.Business.Products.PriceMigration
                     dbs.AddBeginTransaction();
                     dbs.AddCommitAllTransactionsOnExecute();
 
-                    biProductVariant = portal.OpenItem(productVariantId, BusinessItem.OpenStyle.OpenWriteable);
+                    biProductVariant = portal.OpenItem(productVariantId, BusinessItem.OpenStyle.OpenForWrite);
                     PurchasePrice purchasePrice = loader.LoadPurchasePrice(biProductVariant);
 
                     if (!purchasePrice.Empty)

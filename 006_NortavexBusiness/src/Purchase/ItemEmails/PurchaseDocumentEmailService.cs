@@ -149,7 +149,7 @@ namespace Nortavex.Business.Purchase.ItemEmails
                 script.Execute();
             }
 
-            return portal.OpenTypedItem<Email>(email.UniqueId, BusinessItem.OpenStyle.OpenForEditing);
+            return portal.OpenTypedItem<Email>(email.UniqueId, BusinessItem.OpenStyle.OpenForWrite);
         }
 
         /// <summary>

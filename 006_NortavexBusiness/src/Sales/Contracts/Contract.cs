@@ -34,7 +34,7 @@ namespace Nortavex.Business.Sales.Contracts
         ///     Generates collective invoices for several contracts.
         /// </summary>
         /// <param name="aci">the action caller info.</param>
-        [CallableAction(CallableActionMode.MultiItemsAllowed)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void GenerateCollectiveInvoices(ActionCallerInfo aci)
         {
             var gw = new ContractInvoiceGenerationWizard(aci.GetCallingBusinessItem());
@@ -42,7 +42,7 @@ namespace Nortavex.Business.Sales.Contracts
                 new ContractCollectiveInvoiceGenerator(aci.GetCallingBusinessItem().Portal));
         }
 
-        [CallableAction(CallableActionMode.MultiItemsAllowed)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void ChangeCurrency(ActionCallerInfo aci)
         {
             // With no selected contracts there is nothing to change.
@@ -60,7 +60,7 @@ namespace Nortavex.Business.Sales.Contracts
             var oldCompany = data.GetValueAsInt64(0, "SalesDocument_Company_ID");
             var oldCurrency = data.GetValueAsInt64(0, "SalesDocument_Currency_ID");
 
-            var mbb = MessageBoxButton.Undefined;
+            var mbb = MessageBoxButton.OK;
 
             var newCurrency = callerItem.Browse(Constants.Finance.Objects.Currency.Guid, oldCurrency, "", "", ref mbb);
 
@@ -133,7 +133,7 @@ namespace Nortavex.Business.Sales.Contracts
             }
         }
 
-        [CallableAction(CallableActionMode.MultiItemsAllowed)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void ConvertToVersionedContracts(ActionCallerInfo aci)
         {
             // When invoked from an open contract only that contract is converted, even if several

@@ -110,7 +110,7 @@ AND Taxcode_Active <> 1";
                 // Only memo fields get their period placeholders replaced; other text types keep
                 // their values.
                 if (businessProperty.DataType ==
-                    BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeMemo)
+                    BusinessProperty.BusinessPropertyDataTypeEnum.tString)
                 {
                     businessProperty.ManagedValue = this.replacementService.ReplaceAboPeriodPlaceholders(businessProperty.ValueAsString);
                 }

@@ -110,7 +110,7 @@ namespace Nortavex.Business.Sales.Contracts
                 || property.Name.StartsWith("Item_", StringComparison.InvariantCultureIgnoreCase)
                 //  Dit is een dynamisch VelditemName veld, deze is niet nodig...
                 || property.AddedByCode
-                || property.AutoNumberType != PropertyInfo.AutoNumberType.None
+                || property.AutoNumberType != PropertyInfo.AutoNumberType.No
                 || property.IsManaged)
             {
                 return false;
@@ -222,7 +222,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ItemID}";
             var contract = (VersionedContract) this.Portal.OpenItem(
                 PropertyContractId.ValueAsInt64,
                 Constants.Sales.Objects.VersionedContract.Id,
-                BusinessItem.OpenStyle.OpenStyleNormal);
+                BusinessItem.OpenStyle.Normal);
 
             // The contract is always closed, even when the period update or save fails.
             try

@@ -44,12 +44,12 @@ namespace Nortavex.Business.Sales.Contracts
             base.OnCreate();
             // The runtime properties must be added here before any setter or OK handler reads
             // them.
-            Properties.Add("Runtime_DateStart", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true,
-                PropertyInfo.ContentType.Normal, 0);
-            Properties.Add("Runtime_RecalculatePrices", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, true,
-                PropertyInfo.ContentType.Normal, 0);
-            Properties.Add("Runtime_UpdateTaxcodes", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, true, 
-                PropertyInfo.ContentType.Normal, 0);
+            Properties.Add("Runtime_DateStart", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true,
+                PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_RecalculatePrices", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true,
+                PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_UpdateTaxcodes", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, 
+                PropertyInfo.ContentType.ctNormal, 0);
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)

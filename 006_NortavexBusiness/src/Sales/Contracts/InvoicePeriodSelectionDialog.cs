@@ -86,7 +86,7 @@ namespace Nortavex.Business.Sales.Contracts
 
             // Boolean property used as the editor for the tick-box column; its value is only
             // meaningful while a cell is being edited.
-            Properties.Add(EditIsSelectedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true);
+            Properties.Add(EditIsSelectedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true);
         }
 
         protected override void OnLayout()

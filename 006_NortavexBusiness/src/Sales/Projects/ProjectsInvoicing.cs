@@ -53,14 +53,14 @@ namespace Nortavex.Business.Sales.Projects
 		{
 			base.OnCreate();
 			base.Properties.Add(PropertyNameRuntimeProjectInvoicingRuleID,
-				OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.bptInt,
+				OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,
 				true,
-				OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Data,
+				OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal,
 				0);
 			base.Properties.Add(PropertyNameRuntimeProjectInvoicingRuleMaxAmount,
-				OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.bptNumeric,
+				OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal,
 				true,
-				OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Data,
+				OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal,
 				0);
 
 			// Without a parent there is no owner, so the properties stay zero and the item becomes
@@ -262,7 +262,7 @@ namespace Nortavex.Business.Sales.Projects
 			OblaTec.BW2Browser.BusinessObjects.BusinessItem invoicingRule = null;
 			try
 			{
-				invoicingRule = base.Portal.OpenItem(RuleId, base.Portal.GetItemIDbyGUID(OidInvoicingRule), OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.WriteAccess);
+				invoicingRule = base.Portal.OpenItem(RuleId, base.Portal.GetItemIDbyGUID(OidInvoicingRule), OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite);
 				invoicingRule.Properties[PropertyNameInvoicingRuleMaxAmount].Value = base.Properties[PropertyNameRuntimeProjectInvoicingRuleMaxAmount].Value;
 
 				invoicingRule.SaveAndClose();

@@ -665,7 +665,7 @@ WHERE Account_ID = {0}",
 			return Portal.GetTableNoCacheUpdate(sql).GetValueAsBoolean(0, "Account_Rent_NoProvisionFee");
 		}
 
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void SetRentalNoteEditStatusReleased()
 		{
 			if(Save())
@@ -678,14 +678,14 @@ WHERE Account_ID = {0}",
 		/// RentOutDate is stamped with the current time before SetNextRentalStatus saves, so the
 		/// actual start time is persisted together with the status change.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void StartRent()
 		{
 			RentOutDate = DateTime.Now;
 			SetNextRentalStatus(Nortavex.Business.Constants.Sales.Dimensions.RentalStatusInRent.Id);
 		}
 
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void FinishRent()
 		{
 			// Refuses to finish while sub-rental notes exist within this note's actual rental
@@ -704,7 +704,7 @@ WHERE Account_ID = {0}",
 		/// rental object's last state is the RentingIn state that this note created. That state is
 		/// deleted in the same transaction that resets the note status.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void UndoFinishRent()
 		{
 			if(!Save())
@@ -1267,7 +1267,7 @@ WHERE RentalDocument_ID = {0}",
 		/// NotRented notes cannot be invoiced. While in rent, quantities are corrected to the
 		/// partial amounts due so far. A finished note transfers its full items.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void ProcessToInvoice()
 		{
 			if(RentalStatusId == Nortavex.Business.Constants.Sales.Dimensions.RentalStatusNotRented.Id)
@@ -1791,7 +1791,7 @@ ID);
 		/// A finished rent captures the return signature into its own field with a report preview.
 		/// Other statuses use the standard capture.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void CaptureRentalNoteSignature()
 		{
 			if(RentalStatusId == Nortavex.Business.Constants.Sales.Dimensions.RentalStatusRentFinished.Id)
@@ -1810,7 +1810,7 @@ ID);
 		/// team in one transaction. The request is reopened by GUID afterwards because the saved
 		/// copy has been closed.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void CreateRepairServiceOrder()
 		{
 			var repairServiceOrderTeamId = Nortavex.Business.Constants.CustomerServices.Registry.RentalRepairServiceOrderTeam.ValueId;

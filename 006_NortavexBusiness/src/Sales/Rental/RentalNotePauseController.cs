@@ -85,7 +85,7 @@ namespace Nortavex.Business.Sales.Rental
                         // The current lock is released so the note can be reopened with a locking
                         // open style. The change is then written through that fresh copy.
                         rentalNote.Unlock();
-                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.LockingItem);
+                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             var pauseUpdate = new RentalNotePauseUpdater(item);
@@ -122,7 +122,7 @@ namespace Nortavex.Business.Sales.Rental
 
                         rentalNote.Unlock();
 
-                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.LockingItem);
+                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             var pauseUpdate = new RentalNotePauseUpdater(item);
@@ -155,7 +155,7 @@ namespace Nortavex.Business.Sales.Rental
                     dateEnd.RentalInterval = rentalNote.RentalInterval;
                     // Opened read-only only to prefill the dialog, and closed before the dialog is
                     // shown.
-                    var pause = rentalNote.OpenTypedItem<RentalPause>(selectedPauseId, CustomerServiceObjects.RentalPause.Id, BusinessItem.OpenStyle.ReadOnly);
+                    var pause = rentalNote.OpenTypedItem<RentalPause>(selectedPauseId, CustomerServiceObjects.RentalPause.Id, BusinessItem.OpenStyle.OpenReadOnly);
                     try
                     {
                         dateEnd.Properties["Runtime_DateStart"].Value = pause.StartDate;
@@ -170,7 +170,7 @@ namespace Nortavex.Business.Sales.Rental
                     {
                         rentalNote.Unlock();
 
-                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.LockingItem);
+                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             var pauseUpdate = new RentalNotePauseUpdater(item);

@@ -64,7 +64,7 @@ namespace Nortavex.Business.Sales.Rental
             catch (BW2JobCancelledException)
             {
                 ts.Information("Job has been cancelled.", this);
-                Status = JobCommandBase.ResultCode.Cancelled;
+                Status = JobCommandBase.ResultCode.Interrupted;
             }
             catch (Exception ex)
             {

@@ -63,7 +63,7 @@ AND NOT EXISTS (
             // still processed.
             foreach (var rentalObject in rentalObjectsToUpdate)
             {
-                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.LockingItem);
+                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     item.SetStatusOnPauseStart();
@@ -103,7 +103,7 @@ AND NOT EXISTS (
             // Uses the same per-object failure handling as the start pass.
             foreach (var rentalObject in rentalObjectsToUpdate)
             {
-                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.LockingItem);
+                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     item.SetStatusOnPauseEnd();

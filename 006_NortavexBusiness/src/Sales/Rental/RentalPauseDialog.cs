@@ -54,8 +54,8 @@ namespace Nortavex.Business.Sales.Rental
             base.OnCreate();
 
             // Runtime-only fields for the dialog, read back on OK.
-            Properties.Add("Runtime_DateStart", BusinessProperty.BusinessPropertyDataTypeEnum.BPDateTime, true, PropertyInfo.ContentType.StandardField, 0);
-            Properties.Add("Runtime_DateEnd", BusinessProperty.BusinessPropertyDataTypeEnum.BPDateTime, true, PropertyInfo.ContentType.StandardField, 0);
+            Properties.Add("Runtime_DateStart", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_DateEnd", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)

@@ -102,7 +102,7 @@ namespace Nortavex.Business.Sales.SupportRequestConversion
 
                 // Any result other than OK counts as cancel and leaves the parameters as
                 // calculated.
-                if (item.ShowDialog() != OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.BW2DROk)
+                if (item.ShowDialog() != OblaTec.BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK)
                 {
                     return false;
                 }

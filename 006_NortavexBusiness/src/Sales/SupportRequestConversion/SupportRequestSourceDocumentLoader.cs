@@ -42,7 +42,7 @@ namespace Nortavex.Business.Sales.SupportRequestConversion
             {
                 // Opened in browse style only to read header properties; it must be closed in the
                 // finally block even when the query fails.
-                sourceDocument = portal.OpenItem(salesDocumentId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OSBrowse);
+                sourceDocument = portal.OpenItem(salesDocumentId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly);
 
                 long companyId = sourceDocument.Properties["SalesDocument_Company_ID"].ValueAsInt64;
 

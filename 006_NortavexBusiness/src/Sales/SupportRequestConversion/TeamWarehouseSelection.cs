@@ -58,14 +58,14 @@ namespace Nortavex.Business.Sales.SupportRequestConversion
         {
             base.OnCreate();
 
-            Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bpdtInt64, true, PropertyInfo.ContentType.ctNone);
+            Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
 
-            BusinessProperty prop = Properties.Add("Runtime_Team_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bpdtInt64, true, PropertyInfo.ContentType.ctNone);
+            BusinessProperty prop = Properties.Add("Runtime_Team_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
             prop.BrowseGUID = Constants.Organization.Objects.Team.Guid;
             prop.UserValidationRuleSQL = "(Team_Active=1)";
             prop.RequiresValue = true;
 
-            BusinessProperty prop2 = Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bpdtInt64, true, PropertyInfo.ContentType.ctNone);
+            BusinessProperty prop2 = Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
             prop2.BrowseGUID = Constants.Warehouse.Objects.Warehouse.Guid;
             // A company site of 0 lifts the site filter; the role filter still applies.
             prop2.UserValidationRuleSQL = "(Warehouse_CompanySite_ID = [{Runtime_CompanySite_ID}] OR [{Runtime_CompanySite_ID}] = 0) AND EXISTS (SELECT 1 FROM terpCompanies WHERE [{SQLTemplate.Company.WhereAllowROLE(ROLE=Warehouses)}] AND Warehouse_Company_ID = Company_ID)";
@@ -89,7 +89,7 @@ namespace Nortavex.Business.Sales.SupportRequestConversion
                             e.Handled = true;
                             return;
                         }
-                        DialogResult = BW2DialogResult.BW2DROk;
+                        DialogResult = BW2DialogResult.OK;
                         break;
                 }
             }

@@ -77,7 +77,7 @@ namespace Nortavex.Business.SalesPurchase.ItemEmails
             }
 
             var items = portal.OpenItems(itemUniqueIds.Select(x => x.Id).ToArray(),
-                itemUniqueIds.Select(x => x.Boid).ToArray(), BusinessItem.OpenStyle.OpenForViewing);
+                itemUniqueIds.Select(x => x.Boid).ToArray(), BusinessItem.OpenStyle.OpenReadOnly);
 
             // The items are closed even if reading a property throws.
             try

@@ -71,13 +71,13 @@ namespace Nortavex.Business.SalesPurchase.PurchaseOrderConversion
         {
             base.OnCreate();
 
-            Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Normal, 0);
+            Properties.Add("Runtime_CompanySite_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
 
-            var bp = Properties.Add("Runtime_Supplier_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Normal, 0);
+            var bp = Properties.Add("Runtime_Supplier_Account_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             bp.BrowseGUID = Constants.Accounts.Groups.Accounts.Guid;
             bp.RequiresValue = true;
 
-            bp = Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Normal, 0);
+            bp = Properties.Add("Runtime_Warehouse_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             bp.BrowseGUID = Constants.Warehouse.Objects.Warehouse.Guid;
 
             // A site of 0 allows warehouses of any site the user's role permits.

@@ -39,7 +39,7 @@ namespace Nortavex.Business.Service.ItemFollowing
             }
             else
             {
-                if (type == ServerEventEnum.AfterNewObject)
+                if (type == ServerEventEnum.CreateEvent)
                 {
                     // Only creations of watched object types pass, besides events on the
                     // subscription items themselves.
@@ -88,7 +88,7 @@ FROM terpUserCreateEventSubscriptions";
 
                 // Any event other than a deletion is treated as adding a subscription, with the
                 // subscription item's own id as its value.
-                if (subscriptionEvent.type == ServerEventEnum.DestroyObject)
+                if (subscriptionEvent.type == ServerEventEnum.DeleteEvent)
                 {
                     RemoveFromSubscriptions(boid, userId);
                 }

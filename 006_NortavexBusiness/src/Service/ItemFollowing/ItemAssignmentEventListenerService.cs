@@ -45,7 +45,7 @@ namespace Nortavex.Business.Service.ItemFollowing
                 return true;
             }
 
-            if (type == ServerEventEnum.ItemCreated || type == ServerEventEnum.ItemUpdated || type == ServerEventEnum.ItemDeleted)
+            if (type == ServerEventEnum.CreateEvent || type == ServerEventEnum.UpdateEvent || type == ServerEventEnum.DeleteEvent)
             {
                 long boid = 0;
 
@@ -100,7 +100,7 @@ FROM terpUserItemAssignmentSubscriptions";
                     return;
                 }
 
-                if (eventData.type == ServerEventEnum.ItemDeleted)
+                if (eventData.type == ServerEventEnum.DeleteEvent)
                 {
                     // A delete removes only the user under that property; empty inner dictionaries
                     // stay in the cache.
@@ -273,7 +273,7 @@ WHERE UserItemStatusEventSubscription_Item_ID = {e.ItemId.Id}
 AND UserItemStatusEventSubscription_User_ID = {userId}";
 
                 transactionalScript.AddSelect("ItemFollowing", itemExistQuery);
-                transactionalScript.AddIf(DBCondition.DataNotEqual, "ItemFollowing");
+                transactionalScript.AddIf(DBCondition.Empty, "ItemFollowing");
                 BusinessItem item = null;
                 try
                 {

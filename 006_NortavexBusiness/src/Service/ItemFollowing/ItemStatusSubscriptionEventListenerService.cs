@@ -45,7 +45,7 @@ namespace Nortavex.Business.Service.ItemFollowing
             }
             else
             {
-                if (type == ServerEventEnum.AfterUpdateObject)
+                if (type == ServerEventEnum.UpdateEvent)
                 {
                     long statusUpdated = 0;
                     // Only updates that carry "ItemStatusUpdated" for an object type that has
@@ -90,7 +90,7 @@ FROM terpUserItemStatusEventSubscriptions";
                 // A deletion cannot be applied by removal because the map holds no
                 // per-subscription ids, so everything is reloaded and the rest of the batch is
                 // skipped.
-                if (subscriptionEvent.type == ServerEventEnum.DestroyObject)
+                if (subscriptionEvent.type == ServerEventEnum.DeleteEvent)
                 {
                     InitSubscriptions();
                     return;
@@ -98,7 +98,7 @@ FROM terpUserItemStatusEventSubscriptions";
 
                 // Updates to a subscription item change nothing the map depends on, and they end
                 // handling of the remaining subscription events in the batch.
-                if (subscriptionEvent.type == ServerEventEnum.AfterUpdateObject)
+                if (subscriptionEvent.type == ServerEventEnum.UpdateEvent)
                 {
                     return;
                 }
@@ -206,7 +206,7 @@ WHERE UserItemStatusEventSubscription_Item_ID IN ({string.Join(", ", statusChang
         private void UpdateSubscription(ItemEventArgs e, long subscriptionId, string subject)
         {
             // Opened editable; the finally block closes the item if saving fails part way.
-            BusinessItem subscriptionItem = app.Portal.OpenItem(subscriptionId, BusinessItem.OpenStyle.Editable, null);
+            BusinessItem subscriptionItem = app.Portal.OpenItem(subscriptionId, BusinessItem.OpenStyle.OpenForWrite, null);
             try
             {
                 subscriptionItem.Properties["UserItemStatusEventSubscription_Subject"].ManagedValue = subject;

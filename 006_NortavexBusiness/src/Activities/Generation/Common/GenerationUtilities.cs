@@ -17,7 +17,7 @@ namespace Nortavex.Business.Activities.Generation.Common
             {
                 try
                 {
-                    serialLetter = (DocumentBase)Portal.CurrentInstance.OpenItem(guid, BusinessItem.OpenStyle.Open);
+                    serialLetter = (DocumentBase)Portal.CurrentInstance.OpenItem(guid, BusinessItem.OpenStyle.Normal);
                     // Set before CheckOut, so checkout happens on the already opened item.
                     serialLetter.m_CheckOutWithoutOpen = true;
                     // The merge runs between CheckOut and CheckIn; a failure in any step skips the

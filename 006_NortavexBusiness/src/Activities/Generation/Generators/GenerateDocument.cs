@@ -166,7 +166,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
 			BusinessItem properties = null;
 			try
 			{
-				properties = Portal.CurrentInstance.OpenItem(generationState.Id, BusinessItem.OpenStyle.Default, null);
+				properties = Portal.CurrentInstance.OpenItem(generationState.Id, BusinessItem.OpenStyle.Normal, null);
 
 				foreach (var item in properties.Properties.GetProperties())
 				{

@@ -107,7 +107,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
 						{
 							eia =
 								(ExternalInputAction)
-									Portal.CurrentInstance.OpenItem(id, BusinessItem.OpenStyle.Default, null);
+									Portal.CurrentInstance.OpenItem(id, BusinessItem.OpenStyle.Normal, null);
 						}
 						catch (Exception ex)
 						{

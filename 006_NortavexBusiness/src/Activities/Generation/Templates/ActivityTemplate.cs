@@ -57,7 +57,7 @@ namespace Nortavex.Business.Activities.Generation.Templates
             BusinessItem bi = null;
             try
             {
-                bi = Portal.CurrentInstance.OpenItem(templateId, BusinessItem.OpenStyle.OpenForUse);
+                bi = Portal.CurrentInstance.OpenItem(templateId, BusinessItem.OpenStyle.Normal);
                 // A missing item becomes an ArgumentException, which is logged and rethrown by the
                 // catch below.
                 if (bi == null)

@@ -129,7 +129,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             }
         }
 
-        [CallableAction(CallableActionMode.ExecuteWhenNew)]
+        [CallableAction(CallableActionMode.None)]
         public void Approve()
         {
             // Approve and Refuse write the same three visum fields and differ only in the status.
@@ -139,7 +139,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             Properties["WorkCalendarException_Visum_Date"].Value = DateTime.Now;
         }
 
-        [CallableAction(CallableActionMode.ExecuteWhenNew)]
+        [CallableAction(CallableActionMode.None)]
         public void Refuse()
         {
             Properties["WorkCalendarException_Visum_Status_Dimension_ID"].Value = WorkCalendarExceptionStatus.ID.Refused;

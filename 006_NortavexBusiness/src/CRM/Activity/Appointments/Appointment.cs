@@ -88,19 +88,19 @@ namespace Nortavex.Business.CRM.Activity.Appointments
         private static readonly Dictionary<string, (BusinessProperty.BusinessPropertyDataTypeEnum DataType, string DimensionGUID, Func<AppointmentBooking, object> ValueProvider)> AppointmentBookingProperties =
             new Dictionary<string, (BusinessProperty.BusinessPropertyDataTypeEnum DataType, string DimensionGUID, Func<AppointmentBooking, object> ValueProvider)>(StringComparer.InvariantCultureIgnoreCase)
             {
-                { "AppointmentBooking_BookingDate", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, DimensionGUID: null, ValueProvider: x => x.BookingDate) },
-                { "AppointmentBooking_DateStart", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, DimensionGUID: null, ValueProvider: x => x.DateStart) },
-                { "AppointmentBooking_DateEnd", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, DimensionGUID: null, ValueProvider: x => x.DateEnd) },
-                { "AppointmentBooking_AppointmentBookingType_ID", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Relation, DimensionGUID: Nortavex.Business.Constants.Activities.Objects.AppointmentBookingType.Guid, ValueProvider: x => x.AppointmentBookingTypeId) },
-                { "AppointmentBooking_Personnel_ID", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Relation, DimensionGUID: Nortavex.Business.Constants.Organization.Objects.Employee.Guid, ValueProvider: x => x.EmployeeId) },
-                { "AppointmentBooking_Email", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Email) },
-                { "AppointmentBooking_Phone", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Phone) },
-                { "AppointmentBooking_Salutation", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Salutation) },
-                { "AppointmentBooking_FirstName", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.FirstName) },
-                { "AppointmentBooking_LastName", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.LastName) },
-                { "AppointmentBooking_Subject", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Subject) },
-                { "AppointmentBooking_Remarks", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Remarks) },
-                { "AppointmentBooking_Company", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Company) }
+                { "AppointmentBooking_BookingDate", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tDate, DimensionGUID: null, ValueProvider: x => x.BookingDate) },
+                { "AppointmentBooking_DateStart", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tDate, DimensionGUID: null, ValueProvider: x => x.DateStart) },
+                { "AppointmentBooking_DateEnd", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tDate, DimensionGUID: null, ValueProvider: x => x.DateEnd) },
+                { "AppointmentBooking_AppointmentBookingType_ID", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tID, DimensionGUID: Nortavex.Business.Constants.Activities.Objects.AppointmentBookingType.Guid, ValueProvider: x => x.AppointmentBookingTypeId) },
+                { "AppointmentBooking_Personnel_ID", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tID, DimensionGUID: Nortavex.Business.Constants.Organization.Objects.Employee.Guid, ValueProvider: x => x.EmployeeId) },
+                { "AppointmentBooking_Email", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Email) },
+                { "AppointmentBooking_Phone", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Phone) },
+                { "AppointmentBooking_Salutation", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Salutation) },
+                { "AppointmentBooking_FirstName", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.FirstName) },
+                { "AppointmentBooking_LastName", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.LastName) },
+                { "AppointmentBooking_Subject", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Subject) },
+                { "AppointmentBooking_Remarks", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Remarks) },
+                { "AppointmentBooking_Company", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Company) }
             };
 
         private static readonly System.Collections.Generic.HashSet<string> editablePropertiesForGoogleAppointments =
@@ -371,15 +371,15 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             // Conflict checking defaults on only for interactive sessions, which can show the
             // conflict wizard.
             CheckConflictsOnSave = this.Application.Interactive;
-            var recurrencePatternTypeProperty = this.Properties.Add(PatternTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, true);
+            var recurrencePatternTypeProperty = this.Properties.Add(PatternTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tID, true);
             recurrencePatternTypeProperty.ListItems = this.GetPatternTypeListItems();
             // The pattern type is stored on save while description and change flags stay runtime
             // only; the two change flags are saved so that an attendee or resource edit alone
             // still makes the item dirty.
             recurrencePatternTypeProperty.MustNotSave = false;
-            this.Properties.Add(PatternDescriptionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Text, debugOnly: true).MustNotSave = true;
-            this.Properties.Add(AttendeesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.YesNo, debugOnly: true).MustNotSave = false;
-            this.Properties.Add(ResourcesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.YesNo, debugOnly: true).MustNotSave = false;
+            this.Properties.Add(PatternDescriptionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, debugOnly: true).MustNotSave = true;
+            this.Properties.Add(AttendeesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, debugOnly: true).MustNotSave = false;
+            this.Properties.Add(ResourcesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, debugOnly: true).MustNotSave = false;
             this.Menus.Add(ShowRecurrenceMenuKey, ShowRecurrenceMenuKey, "clbappointmentrecurring", "");
             this.appointmentBookingSource = new AppointmentBookingSource(this);
             // The booking fields are added as read-only display values; OnLayout fills them and
@@ -516,13 +516,13 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                                                      {
                                                          new PropertyChangeActionInfo(
                                                              "Activity_ShowTimeAs_Dimension_ID",
-                                                             PropertyChangeActionInfo.ExpansionMode.Value, false)
+                                                             PropertyChangeActionInfo.ExpansionMode.None, false)
                                                      };
                 sharedactions.AddPropertyChangeActions(menuItem, itemID, boi, directionPropertyChangeActions);
             }
         }
 
-        [CallableAction(CallableActionMode.Default | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void ShowAddress()
         {
             var url = new GoogleMapsHttpQueryService(Portal)
@@ -673,10 +673,10 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             // entirely; it is shown read-only instead.
             if (string.Equals(e.Name, "CheckContainerVisibility", StringComparison.InvariantCultureIgnoreCase)
                 && string.Equals(e.get_StringArgument("ContainerName"), "ContainerKeyDataInfo", StringComparison.InvariantCultureIgnoreCase)
-                && this.ReadOnly && !this.Portal.User.IsAdmin && ((RoleProtector.ProtectionLevel)e.get_Argument("ProtectionLevel")) != RoleProtector.ProtectionLevel.Exclusive)
+                && this.ReadOnly && !this.Portal.User.IsAdmin && ((RoleProtector.ProtectionLevel)e.get_Argument("ProtectionLevel")) != RoleProtector.ProtectionLevel.ReadWrite)
             {
                 // do not allow hiding key data container completely for non-exclusive access 
-                e.set_Argument("ProtectionLevel", RoleProtector.ProtectionLevel.ReadOnly);
+                e.set_Argument("ProtectionLevel", RoleProtector.ProtectionLevel.Read);
             }
 
             this.appointmentAttendeeInputController?.OnControlEvent(sender, e);
@@ -1449,7 +1449,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             }
         }
 
-        [CallableAction(CallableActionMode.Default | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void CreateAndShowAttendeeOccurrence()
         {
             if (this.ID != 0 && !this.IsAttendeeAppointment)
@@ -1576,7 +1576,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             this.attendeeExternalMasterUpdate = true;
         }
 
-        [CallableAction(CallableActionMode.EditMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void Accept()
         {
             string participantComment = OblaTec.BW2Browser.Application.InputTextBox(this, "Comment", "Prime", "msgbox2");
@@ -1588,7 +1588,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             this.ProcessInvitation(CalendarInvitationParticipantStatus.Accepted, participantComment);
         }
 
-        [CallableAction(CallableActionMode.EditMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void Tentative()
         {
             string participantComment = OblaTec.BW2Browser.Application.InputTextBox(this, "Comment", "Prime", "msgbox2");
@@ -1600,7 +1600,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             this.ProcessInvitation(CalendarInvitationParticipantStatus.Tentative, participantComment);
         }
 
-        [CallableAction(CallableActionMode.EditMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void Reject()
         {
             string participantComment = OblaTec.BW2Browser.Application.InputTextBox(this, "Comment", "Prime", "msgbox2");
@@ -1612,7 +1612,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             this.ProcessInvitation(CalendarInvitationParticipantStatus.Declined, participantComment);
         }
 
-        [CallableAction(CallableActionMode.Default | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void ShowEmployeeCalendar()
         {
             if (this.IsAttendeeAppointment)
@@ -1652,7 +1652,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             }
         }
 
-        [CallableAction(CallableActionMode.AppointmentFormMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void CreateAppointmentCopy()
         {
             BusinessItem newAppointment = this.CreateItemCopy();
@@ -1662,7 +1662,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             newAppointment.Show();
         }
 
-        [CallableAction(CallableActionMode.AppointmentFormMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void CreateServiceFromAppointmentDuration()
         {
             if (base.ID == 0)
@@ -1672,13 +1672,13 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             ContainerFactory.GetItem<ITimeRecordCreator>().CreateTimeRecord(new AppointmentTimeRecordSource(this));
         }
 
-        [CallableAction(CallableActionMode.TaskMenu | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void SetReminder15m()
         {
             this.SetReminderBeforeStart(15);
         }
 
-        [CallableAction(CallableActionMode.TaskMenu | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void Complete()
         {
             // Complete, Snooze and Dismiss change only the reminder, and the flag keeps that from
@@ -1710,7 +1710,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             base.DismissReminder();
         }
 
-        [CallableAction(CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void ToRecurrence()
         {
             if (!this.IsOccurrence)
@@ -1764,7 +1764,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             }
         }
 
-        [CallableAction(CallableActionMode.Default | CallableActionMode.TaskMenu | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None | CallableActionMode.None)]
         public void SetRecurrenceEndDate()
         {
             if (!this.IsOccurrence)

@@ -97,12 +97,12 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                 var createdEmployeeIds = toCreate.Select(x => x.RelatedItemUniqueId.Id).Where(id => id != 0).ToList();
                 if (createdEmployeeIds.Any())
                 {
-                    dbs.AddCheck(CheckType.HasRows, $@"SELECT Activity_ID
+                    dbs.AddCheck(CheckType.NonEmpty, $@"SELECT Activity_ID
 FROM terpActivities
 WHERE Activity_Master_Activity_ID = {masterItemId}
 AND Activity_AssignedTo_Personnel_ID IN ({string.Join(", ", createdEmployeeIds)})
 AND Activity_RecycleBin = 0");
-                    dbs.AddCheck(CheckType.HasRows, $@"SELECT ItemRelation_ID
+                    dbs.AddCheck(CheckType.NonEmpty, $@"SELECT ItemRelation_ID
 FROM terpItemsRelations
 JOIN twofCalendarActivities ON CalendarActivity_ID = ItemRelation_ID
 WHERE ItemRelation_First_Item_ID = {masterItemId}
@@ -114,7 +114,7 @@ AND ItemRelation_Second_Item_ID IN ({string.Join(", ", createdEmployeeIds)})");
                 // item id is 0.
                 var externalEmails = string.Join(", ", toCreate.Select(x => BW2GlobalModule.CDBStr(x.Email)));
 
-                dbs.AddCheck(CheckType.HasRows, $@"SELECT ItemRelation_ID
+                dbs.AddCheck(CheckType.NonEmpty, $@"SELECT ItemRelation_ID
 FROM terpItemsRelations
 JOIN twofCalendarActivities ON CalendarActivity_ID = ItemRelation_ID
 WHERE ItemRelation_First_Item_ID = {masterItemId}

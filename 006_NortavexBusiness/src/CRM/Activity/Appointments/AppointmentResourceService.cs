@@ -85,7 +85,7 @@ public class AppointmentResourceService : IAppointmentResourceService
             var resourceIds = toCreate.Select(x => x.ResouceUniqueId.Id).Where(id => id != 0).ToList();
             if (resourceIds.Any())
             {
-                dbs.AddCheck(CheckType.NotExist, $@"SELECT Activity_ID
+                dbs.AddCheck(CheckType.Empty, $@"SELECT Activity_ID
 FROM terpActivities
 WHERE Activity_Master_Activity_ID = {masterAppointmentId}
 AND Activity_Resource_ID IN ({string.Join(", ", resourceIds)})

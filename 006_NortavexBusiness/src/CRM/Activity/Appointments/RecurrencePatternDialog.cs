@@ -87,44 +87,44 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 
             // All properties must exist before the handler and validator dictionaries are built,
             // because those dictionaries are keyed by the BusinessProperty instances.
-            Properties.Add(PatternDimensionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.TextLine,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(PatternDimensionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(IntervalPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Int32,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(IntervalPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(WeekDayPatternPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.TextLine,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(WeekDayPatternPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(DayPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Int32,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(DayPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(DayDimensionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.TextLine,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(DayDimensionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(WeekDayDimensionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.TextLine,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(WeekDayDimensionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(MonthDimensionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.TextLine,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(MonthDimensionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(StartDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Date,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(StartDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(StartTimePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Date,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(StartTimePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(EndDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Date,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(EndDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(EndTimePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Date,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(EndTimePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(NoEndDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Bool,
-                            true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(NoEndDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean,
+                            true, PropertyInfo.ContentType.ctNormal, 0);
 
-            Properties.Add(EndAfterPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Int32,
-                           true, PropertyInfo.ContentType.None, 0);
+            Properties.Add(EndAfterPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,
+                           true, PropertyInfo.ContentType.ctNormal, 0);
 
             // Every pattern field and the count recompute the end date. The end date recomputes
             // the count instead, so each side follows the other. The no-end flag only toggles and

@@ -122,7 +122,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                 MenuItem target = sharedactions.MenuItem["propertychange"];
                 sharedactions.AddPropertyChangeActions(target, ItemID, boi, new PropertyChangeActionInfo[]
                 {
-                        new PropertyChangeActionInfo("Activity_ShowTimeAs_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.All, false)
+                        new PropertyChangeActionInfo("Activity_ShowTimeAs_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, false)
                 });
             }
         }

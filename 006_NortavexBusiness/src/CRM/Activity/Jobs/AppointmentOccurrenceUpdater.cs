@@ -63,7 +63,7 @@ AND Activity_IsRecurrenceException = 0");
 
                 script.AddWriteMutationsForEach("[{ForEach.ResultSet.UPD.0}]", Activities.Objects.Appointment.Id);
 
-                portal.PostServerEvent(script, ServerEventEnum.EditMutation, "[{ForEach.ResultSet.UPD.0}]", Activities.Objects.Appointment.Id.ToString(), long.MaxValue, long.MaxValue, "", "");
+                portal.PostServerEvent(script, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.UPD.0}]", Activities.Objects.Appointment.Id.ToString(), long.MaxValue, long.MaxValue, "", "");
 
                 ts.Information($"Updating items for recurring appointment {recurrenceUniqueId.Id}");
                 script.Execute();

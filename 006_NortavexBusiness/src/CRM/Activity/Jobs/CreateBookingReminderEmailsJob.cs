@@ -37,7 +37,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             }
             catch (BW2CancelledException)
             {
-                Status = ResultCode.Aborted;
+                Status = ResultCode.Interrupted;
             }
             catch (Exception ex)
             {

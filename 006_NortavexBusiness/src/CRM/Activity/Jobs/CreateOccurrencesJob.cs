@@ -39,7 +39,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             }
             catch (BW2JobCancelledException)
             {
-                Status = ResultCode.Aborted;
+                Status = ResultCode.Interrupted;
             }
             catch (Exception ex)
             {

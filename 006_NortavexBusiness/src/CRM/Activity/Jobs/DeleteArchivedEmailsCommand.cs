@@ -62,7 +62,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             catch (BW2CancelledException)
             {
                 trace.Information("Delete job has been manually cancelled");
-                Status = ResultCode.Aborted;
+                Status = ResultCode.Interrupted;
             }
             catch (Exception ex)
             {

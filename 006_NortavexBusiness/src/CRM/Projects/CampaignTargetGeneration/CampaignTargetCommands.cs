@@ -103,7 +103,7 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
         /// </summary>
         protected void CopyIfNotExistsToDBScript(DBScript dbs, long campaignId, long targetId)
         {
-            var sbi = this.portal.OpenItem(targetId, BusinessItem.OpenStyle.OpenInformation);
+            var sbi = this.portal.OpenItem(targetId, BusinessItem.OpenStyle.OpenReadOnly);
             try
             {
                 var existanceConditions = GetExistanceSqlConditions(sbi);
@@ -114,7 +114,7 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
                     "SELECT 1 FROM terpCampaignTargets \r\n" +
                     $"                WHERE {string.Join(" AND ", existanceConditions)}";
                 dbs.AddIf(
-                    OblaTec.BW2Global.DBCondition.NotExists,
+                    OblaTec.BW2Global.DBCondition.Empty,
                     existanceQuery);
                 CopyToDbScript(dbs, campaignId, sbi);
                 dbs.AddEndIf();

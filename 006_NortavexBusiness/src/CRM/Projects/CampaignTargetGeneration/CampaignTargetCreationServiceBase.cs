@@ -44,7 +44,7 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
             var targetCount = targetsToCreate.Count();
             // The campaign is opened read-only once for all batches, and the finally block closes
             // it even when a batch fails.
-            var campaign = portal.OpenTypedItem<Campaign>(campaignId, Objects.Campaign.Id, BusinessItem.OpenStyle.ReadOnly);
+            var campaign = portal.OpenTypedItem<Campaign>(campaignId, Objects.Campaign.Id, BusinessItem.OpenStyle.OpenReadOnly);
             try
             {
                 while (targetsToCreate.Any())
@@ -104,7 +104,7 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
             var sql = $@"SELECT 1 FROM terpCampaignTargets 
                 WHERE {string.Join(" AND ", conditions)}";
 
-            dbs.AddIf(DBCondition.NOT_EXISTS, sql);
+            dbs.AddIf(DBCondition.Empty, sql);
             this.CreateToDbScript(dbs, campaign, statusId, target);
             dbs.AddEndIf();
         }

@@ -59,7 +59,7 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
             }
             catch (BW2CancelledException)
             {
-                this.Status = ResultCode.Cancelled;
+                this.Status = ResultCode.Interrupted;
             }
             catch (System.Exception ex)
             {
@@ -117,7 +117,7 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
             foreach (var targetId in command.TargetIds)
             {
                 var campaignTarget = this.Portal.OpenTypedItem<CampaignTarget>(
-                    targetId, Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Modify);
+                    targetId, Objects.CampaignTarget.Id, BusinessItem.OpenStyle.OpenForWrite);
 
                 try
                 {

@@ -290,7 +290,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                 {
                     e.Handled = true;
                     ItemUniqueId newItemUniqueId = CreateFollowUpProject(Business.Constants.Projects.Objects.Opportunity.Guid, 0, 0);
-                    OpenItem(newItemUniqueId.Id, newItemUniqueId.Boid, BusinessItem.OpenStyle.Select).Show();
+                    OpenItem(newItemUniqueId.Id, newItemUniqueId.Boid, BusinessItem.OpenStyle.Normal).Show();
                 }
                 else if (string.Equals(sender.Name, "TGProjects"))
                 {
@@ -298,7 +298,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                     if (sender.MenuItem.get_Item("NewItem") is DropDownButtonMenuItem miNew)
                     {
                         ItemUniqueId newItemUniqueId = CreateFollowUpProject(miNew.SelectedItem?.Key, 0, 0);
-                        OpenItem(newItemUniqueId.Id, newItemUniqueId.Boid, BusinessItem.OpenStyle.Select).Show();
+                        OpenItem(newItemUniqueId.Id, newItemUniqueId.Boid, BusinessItem.OpenStyle.Normal).Show();
                     }
                 }
                 else if (string.Equals(sender.Name, "TGActivityTemplateSelectors"))
@@ -470,12 +470,12 @@ WHERE CampaignTarget_Project_ID = {ID}");
         /// </summary>
         protected virtual IEnumerable<long> GetTargetsByAccounts()
         {
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             string f1 = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignTarget_Account_ID = Account_ID AND CampaignTarget_Project_ID = " + ID + " AND CampaignTarget_AccountContact_ID IS NULL)";
             long[] targetAccountIds = BrowseMultiSelect(Business.Constants.Accounts.Groups.Accounts.Guid, f1, "", ref button, null);
             // Any button other than None from the browse dialog is treated as cancel, and yields
             // an empty list.
-            if (button != MessageBoxButton.None)
+            if (button != MessageBoxButton.OK)
             {
                 return Enumerable.Empty<long>();
             }
@@ -490,10 +490,10 @@ WHERE CampaignTarget_Project_ID = {ID}");
 
         protected virtual IEnumerable<long> GetTargetsByContacts()
         {
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             string filter = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignTarget_AccountContact_ID = AccountContact_ID AND CampaignTarget_Project_ID = " + ID + ")";
             long[] targetContactIds = BrowseMultiSelect(Business.Constants.Accounts.Groups.Contacts.Guid, filter, "", ref button, null);
-            if (button != MessageBoxButton.None)
+            if (button != MessageBoxButton.OK)
             {
                 return Enumerable.Empty<long>();
             }
@@ -508,10 +508,10 @@ WHERE CampaignTarget_Project_ID = {ID}");
 
         protected virtual IEnumerable<long> GetTargetsByPersonnels()
         {
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             string filter = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignTarget_Personnel_ID = Personnel_ID AND CampaignTarget_Project_ID = " + ID + ")";
             long[] targetPersonnelIds = BrowseMultiSelect(Business.Constants.Organization.Groups.Employees.Guid, filter, "", ref button, null);
-            if (button != MessageBoxButton.None)
+            if (button != MessageBoxButton.OK)
             {
                 return Enumerable.Empty<long>();
             }
@@ -526,10 +526,10 @@ WHERE CampaignTarget_Project_ID = {ID}");
 
         protected virtual IEnumerable<long> GetTargetsBySubscriber()
         {
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             string f1 = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignSubscriber_ID = CampaignTarget_CampaignSubscriber_ID AND CampaignTarget_Project_ID = " + ID + ")";
             long[] targetAccountIds = BrowseMultiSelect(Business.Constants.Projects.Objects.CampaignSubscriber.Guid, f1, "", ref button, null);
-            if (button != MessageBoxButton.None)
+            if (button != MessageBoxButton.OK)
             {
                 return Enumerable.Empty<long>();
             }
@@ -804,7 +804,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
         {
             if (e is DashboardControl.LoadingDefinition)
             {
-                var dashboardDefinitionItem = OpenItem("97644f7d-7d9c-4c86-98e4-f5b56a0aef08", BusinessItem.OpenStyle.QuickLoad);
+                var dashboardDefinitionItem = OpenItem("97644f7d-7d9c-4c86-98e4-f5b56a0aef08", BusinessItem.OpenStyle.Normal);
                 try
                 {
                     string definitionXml = dashboardDefinitionItem.Properties["Dashboard_DefinitionXML"].ValueAsString;
@@ -850,7 +850,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
                 return;
             }
 
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             long workflowDefinitionId = Browse("16c47f04-a742-44b1-935f-e0f0af209dab", "", "", "", true, ref button);
             if (button != MessageBoxButton.Cancel && workflowDefinitionId != 0)
             {
@@ -877,11 +877,11 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
                 return;
             }
 
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             long templateSelectorId = Browse("c07ee693-abdb-459d-bb8c-17cefbf79e32", "", "", "", true, ref button);
             if (button != MessageBoxButton.Cancel && templateSelectorId != 0)
             {
-                var item = OpenItem(templateSelectorId, BusinessItem.OpenStyle.QuickLoad);
+                var item = OpenItem(templateSelectorId, BusinessItem.OpenStyle.Normal);
                 try
                 {
                     ((TemplateSelector)item).CreateCopy(ID);
@@ -897,7 +897,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
         /// Converts each related campaign into a newsletter using the parameters collected once by
         /// the wizard.
         /// </summary>
-        [CallableAction(CallableActionMode.SingleSelectionRequired)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void ChangeSubscriptionConfirmationType(ActionCallerInfo aci)
         {
             if (aci.RelatedItemIDRange.Length == 0)
@@ -922,7 +922,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
 
             foreach (var itemId in aci.RelatedItemIDRange)
             {
-                var campaign = portal.OpenTypedItem<Campaign>(itemId, Business.Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.PrivateEdit);
+                var campaign = portal.OpenTypedItem<Campaign>(itemId, Business.Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     campaign.ChangeSubscriptionConfirmationType(conversionParameters);

@@ -277,7 +277,7 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             throw new LocalizableException("ReachedMaximumNumberOfCampaignTargets", "Reached maximum number of licensed campaign targets");
         }
 
-        [CallableAction(CallableActionMode.Edit | CallableActionMode.EditMultiple)]
+        [CallableAction(CallableActionMode.OpenForWrite | CallableActionMode.None)]
         public void StartSubscription()
         { 
             // Starting is allowed only from Ended or PendingEndConfirmation. Restarting a running
@@ -347,7 +347,7 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             }
         }
 
-        [CallableAction(CallableActionMode.Edit | CallableActionMode.EditMultiple)]
+        [CallableAction(CallableActionMode.OpenForWrite | CallableActionMode.None)]
         public void EndSubscription()
         {
             // Ending is refused once an end is already pending or done.
@@ -379,7 +379,7 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             SetSubscriptionStatus(CampaignTargetSubscriptionStatus.CancellationConfirmed, initiator);
         }
 
-        [CallableAction(CallableActionMode.Edit)]
+        [CallableAction(CallableActionMode.OpenForWrite)]
         public void RepeatConfirmationRequest()
         {
             if (!this.SubscriberIsActive)
@@ -400,7 +400,7 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
         }
 
 
-        [CallableAction(CallableActionMode.Edit)]
+        [CallableAction(CallableActionMode.OpenForWrite)]
         public void RequestSubscriptionToken()
         {
             if (!this.SubscriberIsActive)
@@ -483,7 +483,7 @@ AND CampaignTarget_SubscriptionStatus IN ({(int) CampaignTargetSubscriptionStatu
             // campaign.
             Properties.Add(
                     "Project_IsNewsLetter",
-                    BusinessProperty.BusinessPropertyDataTypeEnum.ftBoolean)
+                    BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean)
                 .ManagedValue = this.CampaignId == 0 ? false : this.GetCampaignData().IsNewsletter;
         }
 
@@ -657,7 +657,7 @@ VALUES ({(targetId.Id == 0 ? ResolveID.GetResolverString(dbs, targetId.Guid) : t
                 {
                     new PropertyChangeActionInfo(
                         "CampaignTarget_Status_Dimension_ID",
-                        PropertyChangeActionInfo.ExpansionMode.SubPropertiesFlat)
+                        PropertyChangeActionInfo.ExpansionMode.LoadFromCache)
                 };
 
                 sharedactions.AddPropertyChangeActions(propertyChange, ItemID, boi, actions);
@@ -710,7 +710,7 @@ VALUES ({(targetId.Id == 0 ? ResolveID.GetResolverString(dbs, targetId.Guid) : t
         {
             // The campaign is opened for editing to create the project, and it is always closed in
             // finally, even if creation or showing fails.
-            var campaign = Portal.OpenTypedItem<Campaign>(this.CampaignId, Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.Edit);
+            var campaign = Portal.OpenTypedItem<Campaign>(this.CampaignId, Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 var itemUniqueId = campaign.CreateFollowUpProject(

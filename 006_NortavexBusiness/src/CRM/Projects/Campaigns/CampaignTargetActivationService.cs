@@ -110,11 +110,11 @@ LEFT OUTER JOIN terpAccountsContacts ON CampaignTarget_AccountContact_ID = Accou
                 return;
             }
 
-            dbs.AddIf(DBCondition.IsInterNet, "UpdatedCampaignTargets");
+            dbs.AddIf(DBCondition.NonEmpty, "UpdatedCampaignTargets");
             dbs.AddMark("ReachedMaximumNumberOfCampaignTargets");
             // Fails the script when active Active or Bounced targets exceed the licensed maximum;
             // Unsubscribed ones do not count.
-            dbs.AddCheck(CheckType.KeepNotTrue, $@"SELECT 1 
+            dbs.AddCheck(CheckType.Empty, $@"SELECT 1 
 FROM terpCampaignTargets 
 WHERE CampaignTarget_Active = 1  
 AND CampaignTarget_SubscriptionStatus IN ({(int)CampaignTargetSubscriptionStatus.SubscriptionConfirmed}, {(int)CampaignTargetSubscriptionStatus.Bounced})

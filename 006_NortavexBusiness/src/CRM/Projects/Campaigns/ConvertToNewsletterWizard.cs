@@ -44,10 +44,10 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
         {
             base.OnCreate();
 
-            Properties.Add(SubscriptionTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.TypeInteger, true, PropertyInfo.ContentType.Normal)
+            Properties.Add(SubscriptionTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal)
                 .SetListItemsFromEnum(typeof(CampaignSubscriptionType), "CampaignSubscriptionType_");
 
-            var editProperty = Properties.Add(EditTargetSubscriptionStatusPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.TypeInteger, true, PropertyInfo.ContentType.Normal);
+            var editProperty = Properties.Add(EditTargetSubscriptionStatusPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
             // Offers only statuses a user may choose: Inactive and Bounced are removed from the
             // list below.
             editProperty.SetListItemsFromEnum(typeof(CampaignTargetSubscriptionStatus), "CampaignTargetSubscriptionStatus_");

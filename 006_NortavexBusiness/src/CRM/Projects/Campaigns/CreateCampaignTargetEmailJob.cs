@@ -36,7 +36,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
             }
             catch (BW2CancelledException)
             {
-                Status = ResultCode.Cancelled;
+                Status = ResultCode.Interrupted;
             }
             catch (Exception ex)
             {

@@ -25,7 +25,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
 			catch (BW2CancelledException)
 			{
 				Portal.Trace.Log("Job has been cancelled.", this);
-				Status = ResultCode.Cancelled;
+				Status = ResultCode.Interrupted;
 			}
 			catch (Exception ex)
 			{
@@ -71,7 +71,7 @@ OR
 
 			foreach (var targetId in targetIds)
 			{
-				var target = Portal.OpenTypedItem<Projects.CampaignTarget>(targetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.DoNotLock);
+				var target = Portal.OpenTypedItem<Projects.CampaignTarget>(targetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
 
 				try
 				{

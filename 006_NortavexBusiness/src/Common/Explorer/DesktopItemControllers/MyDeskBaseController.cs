@@ -27,7 +27,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
         {
             // Opened alone rather than in a window, so the item can be changed and saved without
             // being shown.
-            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Alone);
+            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Normal);
             try
             {
                 ((OblaTec.BusinessSuite.Activities.ActivityBase)(object)item).MarkComplete();
@@ -46,7 +46,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
         }
         public async Task RemindItem(IInteractive interactive, TDesktopBaseItemInfo deskItem)
         {
-            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Alone);
+            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Normal);
             try
             {
                 ((object)item as IReminderActivityItem).Snooze(15);
@@ -61,7 +61,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
         }
         public async Task OpenItem(IInteractive interactive, TDesktopBaseItemInfo deskItem)
         {
-            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.ChildWindow);
+            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Normal);
             item.Show();
             await Task.CompletedTask;
         }

@@ -19,7 +19,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
         public override void Handle(LinkFinancialStatementBatchItemCommand command, ProcessingContext context)
         {
             var biStatementItem = Portal.OpenItem(command.FinancialStatementItemId, 
-                                    Constants.Finance.Objects.FinancialStatementBatchItem.Id, BusinessItem.OpenStyle.Exclusive);
+                                    Constants.Finance.Objects.FinancialStatementBatchItem.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
 

@@ -17,7 +17,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 		/// </summary>
 		public override void Handle(SetCreditorDocumentExchangeRateCommand command, ProcessingContext context)
 		{
-			var document = (CreditorDocumentBase)Portal.OpenItem(command.DocumentId, BusinessItem.OpenStyle.ReadWrite);
+			var document = (CreditorDocumentBase)Portal.OpenItem(command.DocumentId, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				if (command.InputCurrencyRate != default)

@@ -21,7 +21,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 				throw new ArgumentException("Status");
 			}
 
-			var document = Portal.OpenItem(command.DocumentId, BusinessItem.OpenStyle.ReadWrite);
+			var document = Portal.OpenItem(command.DocumentId, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				// Any item not derived from DocumentBase is rejected; only InProcess and Released

@@ -21,7 +21,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
         {
             // Opened exclusively so the checks and the status change act on a document no one else
             // edits at the same time.
-            var biDocument = Portal.OpenItem(command.DocumentId, Constants.Purchase.Objects.PaymentDraft.Id, BusinessItem.OpenStyle.Exclusive);
+            var biDocument = Portal.OpenItem(command.DocumentId, Constants.Purchase.Objects.PaymentDraft.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 paymentOrderItemDocumentValidator.AssertCreditorDocumentStatusInPaymentOrder(biDocument);

@@ -27,7 +27,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
         }
         public override void Handle(SetCreditorPaymentDraftStatusPaidCommand command, ProcessingContext context)
         {
-            PaymentDraft document = this.Portal.OpenTypedItem<PaymentDraft>(command.DocumentId, Objects.PaymentDraft.Id, BusinessItem.OpenStyle.Static);
+            PaymentDraft document = this.Portal.OpenTypedItem<PaymentDraft>(command.DocumentId, Objects.PaymentDraft.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 // Rejects drafts whose status does not allow them to be settled through a payment

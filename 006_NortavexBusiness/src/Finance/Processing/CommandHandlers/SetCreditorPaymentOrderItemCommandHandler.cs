@@ -20,7 +20,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
         public override void Handle(SetPaymentOrderItemStatusCommand command, ProcessingContext context)
         {
-            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, Objects.PaymentOrder.Id, BusinessItem.OpenStyle.Static);
+            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, Objects.PaymentOrder.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 var paymentOrderStatus = paymentOrder.Properties["PaymentOrder_Status_Dimension_ID"].ValueAsInt64;
@@ -36,7 +36,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
                 // The line is opened through its parent order, so each has its own try/finally and
                 // the line closes before the order.
-                BusinessItem paymentOrderItem = paymentOrder.OpenItem(command.ItemId, Objects.PaymentOrderItem.Id, BusinessItem.OpenStyle.Static);
+                BusinessItem paymentOrderItem = paymentOrder.OpenItem(command.ItemId, Objects.PaymentOrderItem.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     var status = (PaymentOrderItemStatus)(paymentOrderItem.Properties["PurchasePaymentOrderItem_Status"].ValueAsInt32);

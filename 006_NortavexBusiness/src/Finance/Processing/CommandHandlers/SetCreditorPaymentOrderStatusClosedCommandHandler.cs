@@ -18,7 +18,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
         public override void Handle(SetCreditorPaymentOrderStatusClosedCommand command, ProcessingContext context)
         {
             // No object type is passed, so any item with this id is opened.
-            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, BusinessItem.OpenStyle.Static, null);
+            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, BusinessItem.OpenStyle.OpenForWrite, null);
             try
             {
                 paymentOrder.Properties["PaymentOrder_Status_Dimension_ID"].ManagedValue = Dimensions.PaymentOrderStatusClosed.Id;

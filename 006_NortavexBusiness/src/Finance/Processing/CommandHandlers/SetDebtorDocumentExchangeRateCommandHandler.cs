@@ -16,7 +16,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 		/// </summary>
 		public override void Handle(SetDebtorDocumentExchangeRateCommand command, ProcessingContext context)
 		{
-			var document = (DebtorDocumentBase)Portal.OpenItem(command.DocumentId, BusinessItem.OpenStyle.ReadWrite);
+			var document = (DebtorDocumentBase)Portal.OpenItem(command.DocumentId, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				if (command.InputCurrencyRate != default)

@@ -20,7 +20,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
         public override void Handle(SetPaymentOrderItemStatusCommand command, ProcessingContext context)
         {
-            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, Objects.PaymentOrder.Id, BusinessItem.OpenStyle.Static);
+            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, Objects.PaymentOrder.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 var paymentOrderStatus = paymentOrder.Properties["PaymentOrder_Status_Dimension_ID"].ValueAsInt64;
@@ -34,7 +34,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
                         " Modification of item statuses is allowed only for orders in status [Released]");
                 }
 
-                BusinessItem paymentOrderItem = paymentOrder.OpenItem(command.ItemId, Objects.PaymentOrderItem.Id, BusinessItem.OpenStyle.Static);
+                BusinessItem paymentOrderItem = paymentOrder.OpenItem(command.ItemId, Objects.PaymentOrderItem.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     var status = (PaymentOrderItemStatus)(paymentOrderItem.Properties["SalesPaymentOrderItem_Status"].ValueAsInt32);

@@ -16,7 +16,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
         public override void Handle(SetDebtorPaymentOrderStatusClosedCommand command, ProcessingContext context)
         {
-            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, BusinessItem.OpenStyle.Static, null);
+            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, BusinessItem.OpenStyle.OpenForWrite, null);
             try
             {
                 paymentOrder.Properties["PaymentOrder_Status_Dimension_ID"].ManagedValue = Dimensions.PaymentOrderStatusClosed.Id;

@@ -23,7 +23,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
             try
             {
-                initialItem = this.Portal.OpenItem(command.FinancialStatementItemId, BusinessItem.OpenStyle.Static, null);
+                initialItem = this.Portal.OpenItem(command.FinancialStatementItemId, BusinessItem.OpenStyle.OpenForWrite, null);
 
                 var status = initialItem.Properties["FinancialStatementItem_Status"].ValueAsInt32;
                 if (status == (int)FinancialStatementItemStatus.Linked)

@@ -16,7 +16,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
 		public override void Handle(UpdateFinancialStatementBatchItemStatusCommand command, ProcessingContext context)
 		{
-			var batchItem = Portal.OpenItem(command.FinancialStatementBatchItemId, FinancialStatementBatchItem.Id, BusinessItem.OpenStyle.ReadWrite);
+			var batchItem = Portal.OpenItem(command.FinancialStatementBatchItemId, FinancialStatementBatchItem.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				// The command must name the same statement the batch item already refers to;

@@ -19,7 +19,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
         public override void Handle(UpdateFinancialStatementStatusCommand command, ProcessingContext context)
         {
-            BusinessItem initialItem = this.Portal.OpenItem(command.FinancialStatementId, BusinessItem.OpenStyle.Static, null);
+            BusinessItem initialItem = this.Portal.OpenItem(command.FinancialStatementId, BusinessItem.OpenStyle.OpenForWrite, null);
             try
             {
                 // Reads committed rows, so line changes still queued in this script are not

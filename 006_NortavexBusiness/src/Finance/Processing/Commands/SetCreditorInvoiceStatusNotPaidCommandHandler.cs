@@ -20,7 +20,7 @@ namespace Nortavex.Business.Finance.Processing.Commands
 		}
 		public override void Handle(SetCreditorInvoiceStatusNotPaidCommand command, ProcessingContext context)
 		{
-			var document = Portal.OpenItem(command.DocumentId, Invoice.Id, BusinessItem.OpenStyle.ReadWrite);
+			var document = Portal.OpenItem(command.DocumentId, Invoice.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				// Runs before the order check so an invoice in the wrong state fails regardless of

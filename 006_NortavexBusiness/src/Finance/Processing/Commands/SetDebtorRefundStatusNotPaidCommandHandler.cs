@@ -21,7 +21,7 @@ namespace Nortavex.Business.Finance.Processing.Commands
 
 		public override void Handle(SetDebtorRefundStatusNotPaidCommand command, ProcessingContext context)
 		{
-			var document = Portal.OpenItem(command.DocumentId, Refund.Id, BusinessItem.OpenStyle.ReadWrite);
+			var document = Portal.OpenItem(command.DocumentId, Refund.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				paymentOrderItemDocumentValidator.AssertDebtorDocumentStatusInPaymentOrder(document);

@@ -21,7 +21,7 @@ namespace Nortavex.Business.Finance.Processing.Commands
 
 		public override void Handle(SetCreditorInvoiceStatusPaidCommand command, ProcessingContext context)
 		{
-			var document = Portal.OpenItem(command.DocumentId, Invoice.Id, BusinessItem.OpenStyle.ReadWrite);
+			var document = Portal.OpenItem(command.DocumentId, Invoice.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				paymentOrderItemDocumentValidator.AssertCreditorDocumentStatusInPaymentOrder(document);

@@ -20,7 +20,7 @@ namespace Nortavex.Business.Finance.Processing.Commands
 		}
 		public override void Handle(SetDebtorRefundStatusPaidCommand command, ProcessingContext context)
 		{
-			var document = Portal.OpenItem(command.DocumentId, Refund.Id, BusinessItem.OpenStyle.ReadWrite);
+			var document = Portal.OpenItem(command.DocumentId, Refund.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				paymentOrderItemDocumentValidator.AssertDebtorDocumentStatusInPaymentOrder(document);

@@ -117,20 +117,20 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
                 AddDocumentItemRuntimeProperty(runtimeProperty, DebitPrefix);
                 AddDocumentItemRuntimeProperty(runtimeProperty, CreditPrefix);
             }
-            BusinessProperty businessProperty = base.Properties.Add(TaxcodePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Long, true, PropertyInfo.ContentType.NONE);
+            BusinessProperty businessProperty = base.Properties.Add(TaxcodePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
             businessProperty.BrowseGUID = Constants.Finance.Objects.TaxCode.Guid;
             businessProperty.MustNotSave = false;
-            BusinessProperty businessProperty2 = base.Properties.Add(TaxcodeAccountingSidePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Long, true, PropertyInfo.ContentType.NONE);
+            BusinessProperty businessProperty2 = base.Properties.Add(TaxcodeAccountingSidePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
             businessProperty2.BrowseGUID = Constants.Finance.Objects.AccountingSide.Guid;
             businessProperty2.MustNotSave = false;
-            BusinessProperty businessProperty3 = base.Properties.Add(TransactionTextPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NONE);
+            BusinessProperty businessProperty3 = base.Properties.Add(TransactionTextPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal);
             businessProperty3.RequiresValue = true;
             businessProperty3.MustNotSave = false;
-            BusinessProperty businessProperty4 = base.Properties.Add(CompanyPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Long, true, PropertyInfo.ContentType.NONE);
+            BusinessProperty businessProperty4 = base.Properties.Add(CompanyPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
             businessProperty4.RequiresValue = true;
             businessProperty4.BrowseGUID = Constants.Organization.Objects.Company.Guid;
             businessProperty4.MustNotSave = false;
-            BusinessProperty businessProperty5 = base.Properties.Add(CompanySitePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Long, true, PropertyInfo.ContentType.NONE);
+            BusinessProperty businessProperty5 = base.Properties.Add(CompanySitePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
             businessProperty5.RequiresValue = true;
             businessProperty5.BrowseGUID = Constants.Organization.Objects.CompanySite.Guid;
             businessProperty5.MustNotSave = false;
@@ -139,7 +139,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 
         private void AddDocumentItemRuntimeProperty(RuntimeProperty runtimeProperty, string prefix)
         {
-            BusinessProperty businessProperty = base.Properties.Add(prefix + runtimeProperty.Name, BusinessProperty.BusinessPropertyDataTypeEnum.Long, true, PropertyInfo.ContentType.NONE);
+            BusinessProperty businessProperty = base.Properties.Add(prefix + runtimeProperty.Name, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
             businessProperty.BrowseGUID = runtimeProperty.BrowseGuid;
             businessProperty.MustNotSave = false;
             if (runtimeProperty.RequiresValue)
@@ -199,7 +199,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
                 base.Properties[TaxcodeAccountingSidePropertyName].RequiresValue = !base.Properties[TaxcodePropertyName].IsEmpty;
                 base.CheckDataComplete();
                 CopyWizardProperties();
-                base.DialogResult = BW2DialogResult.DialogResultOK;
+                base.DialogResult = BW2DialogResult.OK;
             }
             else if (sender.Name == "btnSaveBookingText" && e.Name == "Click")
             {

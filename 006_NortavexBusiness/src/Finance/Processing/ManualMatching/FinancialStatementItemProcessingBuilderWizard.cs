@@ -100,17 +100,17 @@ namespace  Nortavex.Business.Finance.Processing.ManualMatching
 		protected override void OnCreate()
 		{
             base.OnCreate();
-            Properties.Add(FinancialStatementItemPropertyName, BusinessPropertyDataTypeEnum.Int64, true);
-            Properties.Add(TransactionAmountPropertyName, BusinessPropertyDataTypeEnum.Decimal, true);
-            Properties.Add(TransactionDatePropertyName, BusinessPropertyDataTypeEnum.DateTime, true);
-            Properties.Add(TransactionCurrencyPropertyName, BusinessPropertyDataTypeEnum.Int64, true);
-            Properties.Add(TransactionBankAccountPropertyName, BusinessPropertyDataTypeEnum.Int64, true);
-            Properties.Add(TransactionCounterPartyNamePropertyName, BusinessPropertyDataTypeEnum.String, true);
-            Properties.Add(TransactionCounterPartyAddressPropertyName, BusinessPropertyDataTypeEnum.String, true);
-            Properties.Add(TransactionTypePropertyName, BusinessPropertyDataTypeEnum.String, true);
-            Properties.Add(TransactionAdditionalInfoPropertyName, BusinessPropertyDataTypeEnum.String, true);
-            Properties.Add(AccountPropertyName, BusinessPropertyDataTypeEnum.Int64, true).BrowseGUID = Constants.Accounts.Groups.Accounts.Guid;
-            Properties.Add(RelatedDocumentBalancePropertyName, BusinessPropertyDataTypeEnum.Decimal, true);            
+            Properties.Add(FinancialStatementItemPropertyName, BusinessPropertyDataTypeEnum.tInteger, true);
+            Properties.Add(TransactionAmountPropertyName, BusinessPropertyDataTypeEnum.tDecimal, true);
+            Properties.Add(TransactionDatePropertyName, BusinessPropertyDataTypeEnum.tDate, true);
+            Properties.Add(TransactionCurrencyPropertyName, BusinessPropertyDataTypeEnum.tInteger, true);
+            Properties.Add(TransactionBankAccountPropertyName, BusinessPropertyDataTypeEnum.tInteger, true);
+            Properties.Add(TransactionCounterPartyNamePropertyName, BusinessPropertyDataTypeEnum.tString, true);
+            Properties.Add(TransactionCounterPartyAddressPropertyName, BusinessPropertyDataTypeEnum.tString, true);
+            Properties.Add(TransactionTypePropertyName, BusinessPropertyDataTypeEnum.tString, true);
+            Properties.Add(TransactionAdditionalInfoPropertyName, BusinessPropertyDataTypeEnum.tString, true);
+            Properties.Add(AccountPropertyName, BusinessPropertyDataTypeEnum.tInteger, true).BrowseGUID = Constants.Accounts.Groups.Accounts.Guid;
+            Properties.Add(RelatedDocumentBalancePropertyName, BusinessPropertyDataTypeEnum.tDecimal, true);            
 
 			Menus.Add(ExecuteSelectedBuilderMenuKey, "Execute", "Navigate-Forward", "");
 			Menus.Add(AddMatchBuilderMenuKey, "Match to ...", "Find", "");			

@@ -105,20 +105,20 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 		{
 			base.OnCreate();
 
-			Properties.Add(FinancialStatementItemPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, ContentType.DataValue, 0);
-			Properties.Add(TransactionAmountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Currency, true);
-			Properties.Add(TransactionDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true);
-			Properties.Add(TransactionCurrencyPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true);
-			Properties.Add(TransactionBankAccountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true);
-			Properties.Add(TransactionCounterPartyNamePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.String, true);
-			Properties.Add(TransactionCounterPartyAddressPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.String, true);
-			Properties.Add(TransactionTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.String, true);
-			Properties.Add(TransactionAdditionalInfoPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.String, true);
+			Properties.Add(FinancialStatementItemPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, ContentType.ctNormal, 0);
+			Properties.Add(TransactionAmountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true);
+			Properties.Add(TransactionDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true);
+			Properties.Add(TransactionCurrencyPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true);
+			Properties.Add(TransactionBankAccountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true);
+			Properties.Add(TransactionCounterPartyNamePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true);
+			Properties.Add(TransactionCounterPartyAddressPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true);
+			Properties.Add(TransactionTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true);
+			Properties.Add(TransactionAdditionalInfoPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true);
 
-			Properties.Add(AccountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true)
+			Properties.Add(AccountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true)
 			          .BrowseGUID = Nortavex.Business.Constants.Accounts.Groups.Accounts.Guid;
 
-			Properties.Add(RelatedDocumentBalancePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Currency, true);
+			Properties.Add(RelatedDocumentBalancePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true);
 			
 			Menus.Add(AddMatchBuilderMenuKey, "FinancialMatchingWizard.Action.MatchTo", "Find");
 			Menus.Add(AddCreateBuilderMenuKey, "FinancialMatchingWizard.Action.Create", "AddItem");

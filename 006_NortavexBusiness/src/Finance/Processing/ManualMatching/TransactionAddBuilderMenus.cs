@@ -60,7 +60,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
         /// </summary>
         protected long BrowseDebtorDocumentId(long documentBoid)
         {
-            MessageBoxButton messageBoxButton = MessageBoxButton.ButtonOK;
+            MessageBoxButton messageBoxButton = MessageBoxButton.OK;
             return wizard.Browse(Constants.Sales.Groups.DebtorDocuments.Guid, 0L, 
                 string.Format("SalesDocument_BOID = {0} AND SalesDocument_Account_ID = {1} AND SalesDocument_Edit_Status_Dimension_ID = {2}", 
                     documentBoid, AccountId, Constants.Sales.Dimensions.EditStatusClosed.Id), string.Empty, ref messageBoxButton);
@@ -68,7 +68,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 
         protected long BrowseCreditorDocumentId(long documentBoid)
         {
-            MessageBoxButton messageBoxButton = MessageBoxButton.ButtonOK;
+            MessageBoxButton messageBoxButton = MessageBoxButton.OK;
             return wizard.Browse(Constants.Purchase.Groups.CreditorDocuments.Guid, 0L, 
                 string.Format("PurchaseDocument_BOID = {0} AND PurchaseDocument_Account_ID = {1} AND PurchaseDocument_Edit_Status_Dimension_ID = {2}",
                     documentBoid, AccountId, Constants.Purchase.Dimensions.EditStatusClosed.Id), 
@@ -92,7 +92,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
             {
                 financialDocumentBuilderWizard.FixDebitFinancialAccount(financialDocumentFinancialAccountValidator.GetDebitFinancialAccountId(financialStatementItem));
             }
-            if (financialDocumentBuilderWizard.ShowDialog() != BusinessItem.BW2DialogResult.DialogResultOK)
+            if (financialDocumentBuilderWizard.ShowDialog() != BusinessItem.BW2DialogResult.OK)
             {
                 return null;
             }
@@ -106,7 +106,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
         /// </summary>
         protected IProcessingBuilder GetFinancialDocumentBuilder()
         {
-            MessageBoxButton messageBoxButton = MessageBoxButton.ButtonOK;
+            MessageBoxButton messageBoxButton = MessageBoxButton.OK;
             long businessObjectId = wizard.Browse(Constants.Finance.Groups.FinancialDocuments.Guid, 0L, string.Format("FinancialDocument_BOID = {0}", Constants.Finance.Objects.SingleDocument.Id), string.Empty, ref messageBoxButton);
             if (businessObjectId == 0L)
             {
@@ -132,7 +132,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 
         protected long BrowseCompanySiteId()
         {
-            MessageBoxButton messageBoxButton = MessageBoxButton.ButtonOK;
+            MessageBoxButton messageBoxButton = MessageBoxButton.OK;
             return wizard.Browse(Constants.Organization.Groups.CompanySites.Guid, 0L, string.Format("CompanySite_Company_ID = {0}", financialStatementItem.BankAccount.CompanyId), string.Empty, ref messageBoxButton);
         }
     }

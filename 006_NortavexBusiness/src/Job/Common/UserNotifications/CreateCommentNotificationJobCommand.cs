@@ -24,7 +24,7 @@ namespace Nortavex.Business.Job.Common.UserNotifications
          }
 
          var id = base.Portal.GetItemIDbyGUID(guid);
-         var item = base.Portal.OpenItem(id, Business.Constants.Common.Objects.Comment.Id, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.New);
+         var item = base.Portal.OpenItem(id, Business.Constants.Common.Objects.Comment.Id, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
 
          try
          {

@@ -182,7 +182,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
 
         private async Task OpenActivity( IInteractive i, ItemUniqueId itemUID )
         {
-            this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Show_Always ).Show();
+            this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Normal ).Show();
             await Task.CompletedTask;
         }
 
@@ -430,7 +430,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
 
         private async Task OpenItemAction( IInteractive interactive, ItemUniqueId itemUID )
         {
-            this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Show_Always ).Show();
+            this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Normal ).Show();
             await Task.CompletedTask;
         }
 
@@ -443,7 +443,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
             BusinessItem item = null;
             try
             {
-                item = this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Edit );
+                item = this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.OpenForWrite );
                 item.Properties["Activity_Status_Dimension_ID"].Value = statusValue;
                 item.SaveAndClose( );
             }
@@ -497,7 +497,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
                 }
 
                 businessItem = portal.OpenItem( id,
-                    BusinessItem.OpenStyle.Show_Always,
+                    BusinessItem.OpenStyle.Normal,
                     relatedItemInfo );
                 if ( businessItem == null )
                     return Task.CompletedTask;

@@ -145,7 +145,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
                 ControlName = "DocumentExplorerView",
                 hostControl = hostControl,
                 documentExplorerViewController = this,
-                BreadRootImage = (Image)Portal.Images.GetImage("folder", new Size(16, 16), ImageCache.MatchingRule.EXACT),
+                BreadRootImage = (Image)Portal.Images.GetImage("folder", new Size(16, 16), ImageCache.MatchingRule.Exact),
                 StylesRibbonPageText = Portal.Translation.GetTranslationText("Styles"),
                 StylesRibbonGroupText = Portal.Translation.GetTranslationText("Modes"),
                 DocumentExplorerSettings = LoadSettings()
@@ -226,7 +226,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
             // always closed afterwards. Any failure leaves the menu without those actions.
             try
             {
-                businessItem = hostControl.Container.BusinessItem.OpenItem(actionsObjectInfo.ItemId, BusinessItem.OpenStyle.ClientOnly);
+                businessItem = hostControl.Container.BusinessItem.OpenItem(actionsObjectInfo.ItemId, BusinessItem.OpenStyle.Normal);
 
                 ObjectActions.AddObjectActions(businessItem, actionsObjectInfo.BusinessObjectInfo, actionsObjectInfo.ItemId, mi, new Hashtable(), new ObjectActionsRequestContext(false, false, false), this);
             }
@@ -373,9 +373,9 @@ namespace Nortavex.Business.Preview.CRM.Documents
                 else
                 {
                     string type = Convert.ToString(row["Document_Type"]);
-                    smallImage = (Image)portal.Images.GetImage(type, new Size(16, 16), ImageCache.MatchingRule.EXACT);
-                    mediumImage = (Image)portal.Images.GetImage(type, new Size(32, 32), ImageCache.MatchingRule.EXACT);
-                    largeImage = (Image)portal.Images.GetImage(type, new Size(128, 128), ImageCache.MatchingRule.EXACT);
+                    smallImage = (Image)portal.Images.GetImage(type, new Size(16, 16), ImageCache.MatchingRule.Exact);
+                    mediumImage = (Image)portal.Images.GetImage(type, new Size(32, 32), ImageCache.MatchingRule.Exact);
+                    largeImage = (Image)portal.Images.GetImage(type, new Size(128, 128), ImageCache.MatchingRule.Exact);
                 }
 
 
@@ -564,9 +564,9 @@ namespace Nortavex.Business.Preview.CRM.Documents
             foreach (var folder in searchedFolders.ToList())
             {
                 string gtype = "folder";
-                var s16 = portal.Images.GetImage(gtype, new Size(16, 16), ImageCache.MatchingRule.EXACT);
-                Bitmap lImage = portal.Images.GetImage(gtype, new Size(32, 32), ImageCache.MatchingRule.EXACT);
-                var xlImage = portal.Images.GetImage(gtype, new Size(128, 128), ImageCache.MatchingRule.EXACT);
+                var s16 = portal.Images.GetImage(gtype, new Size(16, 16), ImageCache.MatchingRule.Exact);
+                Bitmap lImage = portal.Images.GetImage(gtype, new Size(32, 32), ImageCache.MatchingRule.Exact);
+                var xlImage = portal.Images.GetImage(gtype, new Size(128, 128), ImageCache.MatchingRule.Exact);
 
                 model.Add(new DocumentItemInfo()
                 {

@@ -164,7 +164,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
         private void OpenDocument(long id, IInteractive i)
         {
             // The item is disposed when the using block ends, even if the default action throws.
-            using (var bi = DataProvider.Portal.OpenItem(id, BusinessItem.OpenStyle.Default, null))
+            using (var bi = DataProvider.Portal.OpenItem(id, BusinessItem.OpenStyle.Normal, null))
             {
                 try
                 {

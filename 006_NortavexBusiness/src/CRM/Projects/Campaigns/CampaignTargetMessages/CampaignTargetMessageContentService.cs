@@ -114,7 +114,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetMessages
                 $"Found {actions.Count} action with code {actionCode}. One action is required.");
             var actionId = actions.Single();
 
-            var action = portal.OpenTypedItem<OblaTec.BusinessSuite.ExternalInputAction>(actionId, ExternalInputAction.Id, BusinessItem.OpenStyle.IsNormal);
+            var action = portal.OpenTypedItem<OblaTec.BusinessSuite.ExternalInputAction>(actionId, ExternalInputAction.Id, BusinessItem.OpenStyle.Normal);
 
             try
             {

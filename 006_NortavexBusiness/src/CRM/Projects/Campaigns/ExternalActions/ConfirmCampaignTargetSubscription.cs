@@ -39,12 +39,12 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 		#region IExternalInputActionCommand
 		public void ExecuteAction(long actionId)
 		{
-			var target = portal.OpenTypedItem<Projects.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.DoNotLock);
+			var target = portal.OpenTypedItem<Projects.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
 
 			try
 			{
 				// confirmation token is a text of the related item
-				var token = ContainerFactory.GetItem<IBusinessItemTextService>().GetText(target.GetRelatedItemUniqueId(portal).Id, ItemCacheFormat.Search);
+				var token = ContainerFactory.GetItem<IBusinessItemTextService>().GetText(target.GetRelatedItemUniqueId(portal).Id, ItemCacheFormat.Short);
 
 				if (subscriptionChange == CampaignSubscriptionChange.Start)
 				{

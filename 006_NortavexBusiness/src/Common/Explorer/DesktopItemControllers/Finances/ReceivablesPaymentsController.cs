@@ -119,7 +119,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Finances
                     return string.Format(dataItem.CompanyCurrency + " " + value);
                 },
                 OpenReceivablesIcon = BusinessItem.Portal.Images.GetImage("MenuMoreV",
-                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.MatchExact),
+                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.Exact),
                 PayableLabelColDataFunc = x => BusinessItem.Portal.Translation.GetTranslationText("Widgets.Finance.PaymentsLabel"),
                 PayableValueColDataFunc = x =>
                 {
@@ -128,9 +128,9 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Finances
                     return string.Format(dataItem.CompanyCurrency + " " + value);
                 },
                 OpenPayableIcon = BusinessItem.Portal.Images.GetImage("MenuMoreV",
-                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.MatchExact),
+                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.Exact),
                 FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter",
-                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.MatchExact),
+                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.Exact),
                 ColCaptionFont = new Font(BusinessItem.Application.CurrentStyle.FontName, 24, FontStyle.Bold, GraphicsUnit.Point),
                 ValueColumnsPaddings = new Padding(0, 0, 0, 10),
                 GetWidgetSettingsFunc = () => GetWidgetSettings<ReceivablesPaymentsSettingsInfo>(WidgetSettingsKey),

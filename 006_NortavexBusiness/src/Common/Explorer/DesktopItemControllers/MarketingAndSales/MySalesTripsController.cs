@@ -115,7 +115,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
             {
                 // The trip is opened read-only, only to show it on the map. The cast gives null if
                 // the item is not a SalesTrip, and the call on the next line would then throw.
-                salesTrip = BusinessItem.OpenItem(item.ItemId.Id, item.ItemId.Boid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenOnly) as SalesTrip;
+                salesTrip = BusinessItem.OpenItem(item.ItemId.Id, item.ItemId.Boid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal) as SalesTrip;
                 salesTrip.ShowOnGoogleMap();
                 // Close is called again in the finally block only if the item is still open. This
                 // means the trip is released even if showing the map throws.
@@ -137,7 +137,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                 // The item is opened for editing so its status can be set to Completed. The
                 // GetItems query filters out completed trips, so the trip leaves the list the next
                 // time it loads.
-                businessItem = BusinessItem.OpenItem(item.ItemId.Id, item.ItemId.Boid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Edit);
+                businessItem = BusinessItem.OpenItem(item.ItemId.Id, item.ItemId.Boid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite);
                 businessItem.Properties["SalesRoutePlan_Status_Dimension_ID"].Value = Sales.Dimensions.SalesTourItemStatusCompleted.Id;
                 businessItem.SaveAndClose();
             }

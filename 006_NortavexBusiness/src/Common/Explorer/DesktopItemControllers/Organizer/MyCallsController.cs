@@ -99,21 +99,21 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
             ItemActions = new Dictionary<CaptionInfo, Func<IInteractive, MyCallsItemInfo, Task>>{{new CaptionInfo
             {
                 Text = BusinessItem.Portal.Translation.GetTranslationText("Widgets.MyCalls.Call"),
-                Image = BusinessItem.Portal.Images.GetImage("PhoneOut", new Size(16, 16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger)
+                Image = BusinessItem.Portal.Images.GetImage("PhoneOut", new Size(16, 16), ImageCache.MatchingRule.BestMatch)
             }, DoCall}, { new CaptionInfo { 
                     Text=BusinessItem.Portal.Translation.GetTranslationText("RemindIn15Minutes"),
-                    Image = BusinessItem.Portal.Images.GetImage("AdmReminder", new Size(16,16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger)
+                    Image = BusinessItem.Portal.Images.GetImage("AdmReminder", new Size(16,16), ImageCache.MatchingRule.BestMatch)
                 }, RemindItem}, {new CaptionInfo {
                             Text = BusinessItem.Portal.Translation.GetTranslationText("MarkAsComplete"),
-                            Image =  BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new Size(16,16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger ) },
+                            Image =  BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new Size(16,16), ImageCache.MatchingRule.BestMatch ) },
                             FinishItem
                 }},
             
 
             CreateCallAction = CreateItem,
-            CreateCallCaption = new CaptionInfo { Text = string.Empty, Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new Size(16, 16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger) },
-            FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new Size(16, 16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger),
-            ContextButtonImage = BusinessItem.Portal.Images.GetImage("MenuMoreV", new Size(16, 16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger),
+            CreateCallCaption = new CaptionInfo { Text = string.Empty, Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new Size(16, 16), ImageCache.MatchingRule.BestMatch) },
+            FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new Size(16, 16), ImageCache.MatchingRule.BestMatch),
+            ContextButtonImage = BusinessItem.Portal.Images.GetImage("MenuMoreV", new Size(16, 16), ImageCache.MatchingRule.BestMatch),
             GetWidgetSettingsFunc = () => this.GetWidgetSettings<MyCallsSettingsInfo>(WidgetSettingsKey),
             SaveWidgetSettingsAction = (settObj) => this.SaveWidgetSettings(settObj, WidgetSettingsKey)
         };
@@ -169,7 +169,7 @@ ORDER BY Activity_DateStart";
             {
                 // Opening with OpenInvisibleIfAlreadyOpen yields a call object that may not be
                 // visible, so it is shown before dialling.
-                telephoneCall = BusinessItem.OpenItem(item.ItemId.Id, item.ItemId.Boid, BusinessItem.OpenStyle.OpenInvisibleIfAlreadyOpen) as TelephoneCall;
+                telephoneCall = BusinessItem.OpenItem(item.ItemId.Id, item.ItemId.Boid, BusinessItem.OpenStyle.Normal) as TelephoneCall;
                 telephoneCall.Show();
                 telephoneCall.DoCall();
             }

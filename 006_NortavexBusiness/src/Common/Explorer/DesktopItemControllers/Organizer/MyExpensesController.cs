@@ -96,14 +96,14 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
                 GetItemsFunc = GetItems,
                 FilterStatusCaptions = new Dictionary<ExpensesWidgetFilter, CaptionInfo>()
                 {
-                    {ExpensesWidgetFilter.InProgress, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Dimensions.ExpenseReportStatusInProgress.Id), new Size(16, 16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Dimensions.ExpenseReportStatusInProgress.Id) } },
-                    {ExpensesWidgetFilter.Submitted, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Dimensions.ExpenseStatusSubmitted.Id), new Size(16, 16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Dimensions.ExpenseStatusSubmitted.Id) } },
-                    {ExpensesWidgetFilter.Processed, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Dimensions.ExpenseStatusProcessed.Id), new Size(16, 16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Dimensions.ExpenseStatusProcessed.Id) } }
+                    {ExpensesWidgetFilter.InProgress, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Dimensions.ExpenseReportStatusInProgress.Id), new Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Dimensions.ExpenseReportStatusInProgress.Id) } },
+                    {ExpensesWidgetFilter.Submitted, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Dimensions.ExpenseStatusSubmitted.Id), new Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Dimensions.ExpenseStatusSubmitted.Id) } },
+                    {ExpensesWidgetFilter.Processed, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Dimensions.ExpenseStatusProcessed.Id), new Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Dimensions.ExpenseStatusProcessed.Id) } }
                 },
-                FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new Size(16, 16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger),
+                FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new Size(16, 16), ImageCache.MatchingRule.BestMatch),
                 OpenItemAction = OpenItem,
                 CreateExpensesAction = CreateItem,
-                CreateExpensesCaption = new CaptionInfo { Text = string.Empty, Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new Size(16, 16), ImageCache.MatchingRule.MatchSizeToStandardSizeOrBigger) },
+                CreateExpensesCaption = new CaptionInfo { Text = string.Empty, Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new Size(16, 16), ImageCache.MatchingRule.BestMatch) },
                 ColLinkFont = new Font(BusinessItem.Application.CurrentStyle.FontName, BusinessItem.Application.CurrentStyle.FontSize, FontStyle.Underline, GraphicsUnit.Point),
                 ExpenseAmounColDataFunc = (x) => string.Format((x as MyExpensesItemInfo).ExpenseAmount.ToString("N", CultureInfo.CurrentCulture)),
                 TextColCaption = BusinessItem.Portal.Translation.GetTranslationText("Widgets.MyDesk.MyExpenses.Grid_TextColCaption"),

@@ -115,7 +115,7 @@ internal class RemindersNotificationItemController : IRemindersNotificationItemC
 			return;
 
 		// Opened hidden so the activity can be changed and saved without showing a form.
-		var i = businessItem.OpenItem(item.ItemId.Value.Id, item.ItemId.Value.Boid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Hidden);
+		var i = businessItem.OpenItem(item.ItemId.Value.Id, item.ItemId.Value.Boid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
 		try
 		{
 			// The action runs before the save, so the snooze, dismiss or completion is what gets

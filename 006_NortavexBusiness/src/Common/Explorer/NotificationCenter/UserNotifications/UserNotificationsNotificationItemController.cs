@@ -148,7 +148,7 @@ namespace Nortavex.Business.Common.Explorer.NotificationCenter.UserNotifications
             }
 
             var externalId = item.ItemId.Value;
-            var businessItem = _businessItem.Portal.OpenItem(externalId.Id, externalId.Boid, BusinessItem.OpenStyle.ShowDialog);
+            var businessItem = _businessItem.Portal.OpenItem(externalId.Id, externalId.Boid, BusinessItem.OpenStyle.Normal);
             // The item is opened first so its recycle-bin state can be checked; a deleted item is
             // closed again before the localised error is thrown, so no hidden dialog stays open.
             if (businessItem.IsDeletedToRecycleBin())
@@ -165,7 +165,7 @@ namespace Nortavex.Business.Common.Explorer.NotificationCenter.UserNotifications
             {
                 return;
             }
-            _businessItem.Portal.OpenItem(item.Id, Objects.UserNotification.Id, BusinessItem.OpenStyle.ShowDialog).Show();
+            _businessItem.Portal.OpenItem(item.Id, Objects.UserNotification.Id, BusinessItem.OpenStyle.Normal).Show();
             await Task.CompletedTask;
         }
 
