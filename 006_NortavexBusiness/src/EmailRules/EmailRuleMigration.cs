@@ -5,7 +5,6 @@ using Nortavex.Utils;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Controls.Rule;
-using Nortavex.Workflow;
 using System.Linq;
 
 namespace Nortavex.Business.EmailRules

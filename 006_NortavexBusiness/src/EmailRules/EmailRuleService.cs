@@ -10,21 +10,14 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Activities;
-using OblaTec.BusinessSuite.Contacts;
-using OblaTec.BusinessSuite.Organization;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Activities.Generation.GenerationStates;
 using Nortavex.Business.Activities.Generation.Generators;
 using Nortavex.Business.Activities.Generation.Templates;
 using Nortavex.Business.Activities.Generation;
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Business.CRM.Contact;
-using Nortavex.Business.Extensions;
-using Nortavex.Business.Table;
 using Nortavex.Business.Common;
 using Nortavex.Diagnostics.Extensions;
-using Nortavex.ObjectModel.Extensions;
-using Nortavex.Shared.SaveRule;
 using Nortavex.Utils;
 
 namespace Nortavex.Business.EmailRules

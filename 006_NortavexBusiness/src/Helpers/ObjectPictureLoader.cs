@@ -6,7 +6,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
-using OblaTec.BusinessSuite.Business;
 using OblaTec.BusinessSuite.Documents;
 using Nortavex.Diagnostics.Extensions;
 

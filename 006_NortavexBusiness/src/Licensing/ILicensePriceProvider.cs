@@ -4,13 +4,8 @@ namespace Nortavex.Business.Licensing
 {
    using OblaTec.BW2Browser;
    using OblaTec.BW2Browser.BusinessObjects;
-   using OblaTec.BW2Browser.Models;
-   using OblaTec.BW2Browser.ValueControls;
-   using OblaTec.BW2Client;
-   using OblaTec.BW2Client.BusinessLogic;
    using OblaTec.BW2Global;
    using OblaTec.BusinessSuite;
-   using OblaTec.BusinessSuite.Database;
    using Models = OblaTec.BusinessSuite.Models.Licensing;
 
    /// <summary>

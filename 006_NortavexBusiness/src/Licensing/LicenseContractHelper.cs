@@ -1,12 +1,9 @@
 using OblaTec.BW2Browser;
-using Constants.Source;
 using Newtonsoft.Json;
 using System;
 using System.Web.UI.WebControls;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.License;
-using Nortavex.Controls.Configuration;
-using Nortavex.Shared.Extensions;
 
 namespace Nortavex.Business.Licensing
 {

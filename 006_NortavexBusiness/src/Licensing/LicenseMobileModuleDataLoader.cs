@@ -1,7 +1,4 @@
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Enums;
-using Constants.MobileClient.Objects;
-using Constants.Source;
 using System;
 using System.Collections.Generic;
 using System.Data;

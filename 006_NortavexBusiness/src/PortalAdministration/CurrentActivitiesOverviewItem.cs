@@ -7,19 +7,12 @@ using System.Drawing;
 using System.Collections;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Explorer;
-using OblaTec.BW2Browser.FormManager;
 using static OblaTec.BW2Browser.ImageCache;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Queries;
 using OblaTec.BW2Global;
-using Nortavex.BW2Client.Explorer;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.BW2Client.Factories.Query;
-using Nortavex.BW2Client.Helpers;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.PortalAdministration.CurrentActivitiesOverview;
-using Nortavex.DatabaseCalls;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.PortalAdministration

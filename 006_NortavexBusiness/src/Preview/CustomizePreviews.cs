@@ -2,7 +2,6 @@ using OblaTec.BW2Browser.Database;
 using System;
 using System.Collections.Generic;
 using System.Collections;
-using OblaTec.BW2Browser.DataAccessLayer;
 using Nortavex.Utils;
 
 namespace Nortavex.Business.Preview

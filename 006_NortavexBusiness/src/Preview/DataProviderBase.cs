@@ -5,7 +5,6 @@ using System.Diagnostics;
 using System.Linq;
 using System.Threading.Tasks;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Extensions;
 using Nortavex.Business.FinancialMessages;
 using Environment = System.Environment;
 

@@ -4,7 +4,6 @@ using System.Text;
 using System.Diagnostics;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Search;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;

@@ -4,9 +4,7 @@ using System.Threading;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Service;
 using System.Collections.Generic;
-using OblaTec.BW2Global.ClientServer;
 using Nortavex.Business.Service.ItemFollowing;
-using OblaTec.BW2Browser.Licensing;
 using Nortavex.Business.Finance.FixedAssets;
 using Nortavex.Diagnostics.Extensions;
 

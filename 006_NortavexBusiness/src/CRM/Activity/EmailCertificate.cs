@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.IO;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
-using HTMLControls;
 using Nortavex.Utils;
 using System.Security.Cryptography.X509Certificates;
 

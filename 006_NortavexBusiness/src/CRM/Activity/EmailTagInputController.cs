@@ -6,10 +6,8 @@ using OblaTec.BusinessSuite.Activities;
 using Nortavex.ObjectModel;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;
-using OblaTec.BW2Browser.Controls.CanvasControl;
 using System.Collections.Generic;
 using System;
-using Nortavex.ComponentModel;
 using OblaTec.BW2Browser.Forms;
 
 namespace Nortavex.Business.CRM.Activity

@@ -5,7 +5,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Global;
-using OblaTec.BW2Browser.Misc;
 using OblaTec.BusinessSuite.Activities;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Database;

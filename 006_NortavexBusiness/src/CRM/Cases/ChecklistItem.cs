@@ -8,8 +8,6 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using static Nortavex.Business.Constants;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.LaunchMode.Common;
-using Nortavex.Settings;
 using BusinessSuiteCase = OblaTec.BusinessSuite.Cases.Case;
 using SupportRequestCase = OblaTec.BusinessSuite.Cases.SupportRequest;
 

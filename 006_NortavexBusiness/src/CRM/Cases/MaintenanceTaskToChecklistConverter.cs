@@ -4,7 +4,6 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Global.Extensions;
 using Nortavex.BW2Client.Extensions;
 using static Nortavex.Business.Constants;
 using Nortavex.Business.CRM.Cases;

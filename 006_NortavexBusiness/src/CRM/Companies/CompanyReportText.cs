@@ -2,15 +2,10 @@ using System.Web;
 using OblaTec.BusinessSuite;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Users;
-using Nortavex.Controls.WinForms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Global.Extensions;
 using static Nortavex.Business.Constants;
-using Nortavex.Business.CRM.EmailJobs;
 using Nortavex.CPortalIntegration;
-using HTMLControls;
 using Nortavex.ObjectModel;
 using Nortavex.BW2Client.Extensions;
 

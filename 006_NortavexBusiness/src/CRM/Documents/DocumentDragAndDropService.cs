@@ -8,9 +8,6 @@ namespace Nortavex.Business.CRM.Documents
     using static OblaTec.BW2Browser.Controls.TreeGrid;
     using OblaTec.BW2Browser.Forms;
     using Nortavex.ObjectModel;
-    using Nortavex.Business.DocumentManagement;
-    using Nortavex.Business.DocumentManagement.IoC;
-    using Nortavex.Business.Managers;
     using System.Windows.Forms;
 
     public class DocumentDragAndDropService : IDocumentDragAndDropService

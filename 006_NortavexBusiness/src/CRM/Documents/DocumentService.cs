@@ -12,8 +12,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Tools;
-using OblaTec.BW2Client;
-using OblaTec.BW2Client.Extensions;
 using OblaTec.BW2Global;
 using Nortavex;
 using Nortavex.BusinessExtensions;

@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using Nortavex;
-using Nortavex.BW2Client.Extensions.ForeignContentCacheManagment;
 using Nortavex.BW2Client.Extensions.UserSettings.Storage;
 using BW2Browser = OblaTec.BW2Browser;
 using Control = OblaTec.BW2Browser.Forms.Control;

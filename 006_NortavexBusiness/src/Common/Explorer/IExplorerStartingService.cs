@@ -1,5 +1,4 @@
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Forms.EventArgs;
 using Nortavex.Controls.Explorer;
 using System.Threading.Tasks;
 

@@ -4,7 +4,6 @@ namespace Nortavex.Business.Common.Explorer
 {
    using System.Collections.Generic;
 
-   using BW2Client.ExplorerBrowser;
 
    using OblaTec.BW2Browser;
 

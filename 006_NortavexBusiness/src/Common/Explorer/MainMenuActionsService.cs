@@ -1,8 +1,6 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.DockManagerControls;
 using static OblaTec.BW2Browser.ImageCache;
-using OblaTec.BW2Browser.Telephony;
 using OblaTec.BW2Global;
 using System;
 using static Nortavex.Business.Constants.Activities;

@@ -6,10 +6,8 @@ namespace Nortavex.Business.Common.Explorer
     using System.Linq;
     using System.Text;
     using System.Threading.Tasks;
-    using Nortavex.Business.Common.Identity;
     using Nortavex.Controls.Explorer;
     using Nortavex.Controls.MenuActions;
-    using Nortavex.Controls.References;
     using OblaTec.BW2Browser;
     using OblaTec.BW2Browser.BusinessObjects;
     using static OblaTec.BW2Browser.ImageCache;

@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Common.Dimensions;
 using Nortavex.Controls.Explorer;
 using Nortavex.Utils;
 

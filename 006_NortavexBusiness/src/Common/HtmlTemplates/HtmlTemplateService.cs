@@ -6,7 +6,6 @@ using System.Threading.Tasks;
 using System.Web;
 using OblaTec.BW2Browser;
 using JetBrains.Annotations;
-using Nortavex.Business.CaPortal;
 using Nortavex.Utils;
 
 

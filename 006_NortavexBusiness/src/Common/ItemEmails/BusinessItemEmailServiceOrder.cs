@@ -4,9 +4,7 @@ namespace Nortavex.Business.Common.ItemEmails
 
    using OblaTec.BW2Browser.BusinessObjects;
 
-   using Nortavex.Business.Explorer;
 
-   using Nortavex.Business.Connectivity.EmailClient;
 
    /// <summary>
    /// Order values for item e-mail services; a more specific match gets a lower value.

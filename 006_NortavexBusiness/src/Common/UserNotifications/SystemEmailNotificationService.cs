@@ -1,12 +1,7 @@
 using System;
 using System.Diagnostics;
-using Nortavex.Business.Common.MessageTemplates;
 using static Nortavex.Business.Constants;
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Business.EInvoice;
-using Nortavex.Business.EmailDocuments;
-using Nortavex.Business.Products.Bills;
-using Nortavex.CPortalIntegration.ProjectTracker.Data;
 using Nortavex.Diagnostics.Extensions;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;

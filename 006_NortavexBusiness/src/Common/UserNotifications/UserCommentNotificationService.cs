@@ -4,10 +4,8 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Common.MessageTemplates;
 using static Nortavex.Business.Constants;
 using Nortavex.Controls;
-using Nortavex.Database;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Common.UserNotifications {

@@ -1,6 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Filtering;
 using OblaTec.BW2Browser.Forms;
 using Nortavex.Business.CustomerServices.Scheduling;
 using Nortavex.Business.Recurrence;

@@ -2,7 +2,6 @@ using System;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Requests;
 using OblaTec.BW2Browser.Tools;
 
 namespace Nortavex.Business.CustomerServices.MaintenanceRepair

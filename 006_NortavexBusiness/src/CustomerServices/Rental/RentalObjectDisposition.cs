@@ -3,7 +3,6 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Query;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
 using Nortavex.BW2Client.Extensions;
@@ -11,7 +10,6 @@ using Nortavex.Business.Sales.Rental;
 using Nortavex.Controls;
 using Nortavex.Controls.ResourceDisposition;
 using Nortavex.Controls.ResourceDisposition.RentalObject;
-using Nortavex.DI;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;
 using System;
@@ -23,8 +21,6 @@ using System.Linq;
 using System.Text;
 using System.Threading.Tasks;
 using System.Windows.Forms;
-using Nortavex.Controls.ProductIndices;
-using Nortavex.Business.Inventory;
 
 namespace Nortavex.Business.CustomerServices.Rental
 {

@@ -1,6 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Membership;
 using OblaTec.BW2Browser.Tools;
 using System;
 using System.Collections.Generic;

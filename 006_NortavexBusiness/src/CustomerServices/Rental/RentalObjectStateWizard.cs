@@ -2,8 +2,6 @@ using System;
 using OblaTec.BusinessSuite;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BusinessSuite.NortavexAssembly;
-using OblaTec.BW2Browser.DatabaseFramework;
 using OblaTec.BW2Browser.Infos;
 
 namespace Nortavex.Business.CustomerServices.Rental

@@ -2,8 +2,6 @@ namespace Nortavex.Business.CustomerServices.ServiceOrders
 {
    using System;
 
-   using Nortavex.Business.Resources;
-   using Nortavex.Business.Resources.Scheduling;
 
    /// <summary>
    /// Adds work-time lookup on top of the resource time period provider.

@@ -2,8 +2,6 @@ namespace Nortavex.Business.ERP.Discounts
 {
    using OblaTec.BW2Browser.BusinessObjects;
    using OblaTec.BW2Browser.Database;
-   using OblaTec.BusinessSuite.Products.Discounts;
-   using Nortavex.Business.Products.Prices;
 
    /// <summary>
    /// Tells whether a discount update changes existing prices or adds new ones.

@@ -4,7 +4,6 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BusinessSuite;
-using Nortavex.Business.Shared.Constants;
 
 namespace Nortavex.Business.Erp.RoutePlans
 {

@@ -8,9 +8,7 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
 
-using Nortavex.BW2Client.Extensions.Forms;
 using Nortavex.BW2Client.Extensions.Grid;
-using Nortavex.BW2Client.Extensions.Utils;
 using Nortavex.Business.Common;
 using Nortavex.Connectivity.Google.Maps;
 

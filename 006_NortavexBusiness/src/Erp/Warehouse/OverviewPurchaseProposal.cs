@@ -8,8 +8,6 @@ using System.Windows.Forms;
 using System.Data;
 using static OblaTec.BW2Browser.Controls.TreeGrid;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Shared;
-using OblaTec.BW2Browser.Reporting;
 using OblaTec.BW2Browser.Infos;
 using System.Linq;
 using System.Collections.Generic;

@@ -7,8 +7,6 @@ using System;
 using System.Windows.Forms;
 using static OblaTec.BW2Browser.Controls.TreeGrid;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Shared;
-using OblaTec.BW2Browser.Reporting;
 using OblaTec.BW2Browser.Infos;
 using System.Linq;
 using System.Collections.Generic;

@@ -2,17 +2,9 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using OblaTec.BusinessSuite;
-using OblaTec.BW2Async.ASync.Activities;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Global;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Dials.Constructors;
-using OblaTec.BW2Browser.Dials.Macros;
-using OblaTec.BW2Browser.Exceptions;
-using OblaTec.BW2Browser.Performance;
-using OblaTec.BW2Browser.Performance.Tables;
-using OblaTec.BW2Browser.Performance.Tables.Rules;
-using OblaTec.BW2Browser.Performance.Tables.Rules.Operands;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 

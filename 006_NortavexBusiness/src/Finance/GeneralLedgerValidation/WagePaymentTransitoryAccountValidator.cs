@@ -4,7 +4,6 @@ using Microsoft.VisualBasic;
 using static Nortavex.Business.Constants;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
-using Nortavex.Business.Finance.GeneralLedgerValidation.Validation;
 
 namespace Nortavex.Business.Finance.GeneralLedgerValidation
 {

@@ -1,5 +1,4 @@
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Finance;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Business.Finance.Processing.Builders;
 using Nortavex.Business.Finance.Processing.CommandHandlers;

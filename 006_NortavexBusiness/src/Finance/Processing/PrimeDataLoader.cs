@@ -1,7 +1,5 @@
-using BW2Client.Managers;
 using OblaTec.BW2Browser;
 using static Nortavex.Business.Constants;
-using Nortavex.Business.Extensions;
 using Nortavex.Business.Finance.CashManagement;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Finance.Processing.Structures;

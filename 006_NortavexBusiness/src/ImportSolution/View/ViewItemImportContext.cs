@@ -2,8 +2,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
-using OblaTec.BusinessSuite.Business;
-using OblaTec.BusinessSuite.ImportSolution;
 using Nortavex.BW2Client.Extensions.ImportSolution;
 using Nortavex.BW2Client.Extensions;
 using System;

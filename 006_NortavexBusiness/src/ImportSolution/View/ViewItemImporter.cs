@@ -9,7 +9,6 @@ using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
-using OblaTec.BW2Global.VarUtils;
 
 using Nortavex.BW2Client.Extensions.ImportSolution;
 using Nortavex.BW2Client.Extensions;

@@ -2,7 +2,6 @@ namespace Nortavex.Business.Licensing.LicenseContractRepresentation
 {
    using System.Threading.Tasks;
 
-   using OblaTec.BusinessSuite.Database;
 
    /// <summary>
    /// Reads license contracts and their packages.

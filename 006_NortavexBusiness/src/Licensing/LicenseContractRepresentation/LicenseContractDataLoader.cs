@@ -9,7 +9,6 @@ using Nortavex.BW2Client.Extensions;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser.BusinessObjects;
-using Constants;
 
 namespace Nortavex.Business.Licensing.LicenseContractRepresentation
 {

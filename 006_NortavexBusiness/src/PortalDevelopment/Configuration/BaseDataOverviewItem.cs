@@ -6,7 +6,6 @@ using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters.Binary;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BusinessSuite.Administration;
-using OblaTec.Global;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
 using Nortavex.Controls.PortalDevelopment.Configuration;

@@ -5,8 +5,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BusinessSuite.Activities;
 
 using Nortavex.Controls;
-using Nortavex.Controls.CalendarControl;
-using Nortavex.Controls.Dictionaries;
 using Nortavex.Controls.Preview;
 using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews;

@@ -13,10 +13,8 @@ using Nortavex.Controls.Preview.Activity;
 using Nortavex.ObjectModel;
 using Nortavex.Previews;
 using Nortavex.Previews.Models;
-using Nortavex.Previews.Models.ListOfItems;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Nortavex.Previews.Previewer.Template;
 using Nortavex.Utils;
 
 namespace Nortavex.Business.Preview.Activity

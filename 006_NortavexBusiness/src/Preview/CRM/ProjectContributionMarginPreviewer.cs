@@ -1,6 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.DataProviders;
 using Microsoft.VisualBasic;
 using System;
 using System.Drawing;

@@ -10,7 +10,6 @@ using Nortavex.Previews.Previewer;
 using Nortavex.Utils;
 using OblaTec.BW2Browser;
 using static OblaTec.BW2Browser.BusinessObjects.BusinessItem;
-using OblaTec.BW2Browser.ItemClasses;
 using OblaTec.BusinessSuite.Financials.FinancialStatements;
 
 namespace Nortavex.Business.Preview.Finance

@@ -2,8 +2,6 @@ using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Nortavex.Previews.Previewer.Settings;
-using Nortavex.Previews.User.Settings;
 using System.Collections.Generic;
 
 namespace Nortavex.Business.Preview.Sales

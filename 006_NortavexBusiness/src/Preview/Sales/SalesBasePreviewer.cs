@@ -1,13 +1,10 @@
 using OblaTec.BW2Browser;
-using Nortavex.Business.Core.Guids;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls.ListOfItems.Grid;
 using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Nortavex.Previews.Previewer.Settings;
-using Nortavex.Previews.User.Settings;
 using System.Collections.Generic;
 
 namespace Nortavex.Business.Preview.Sales

@@ -1,7 +1,6 @@
 using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Nortavex.Previews.Previewer.Settings;
 
 namespace Nortavex.Business.Preview.Sales
 {

@@ -2,7 +2,6 @@ using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Nortavex.Previews.Previewer.Settings;
 using System.Collections.Generic;
 using System.Linq;
 

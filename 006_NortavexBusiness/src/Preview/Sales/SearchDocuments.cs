@@ -6,9 +6,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
-using OblaTec.BusinessSuite.IEShopImport;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Shared.Security;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 
 namespace Nortavex.Business.Preview.Sales

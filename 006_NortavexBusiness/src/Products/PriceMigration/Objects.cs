@@ -1,7 +1,5 @@
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Global.Interfaces;
-using OblaTec.Global;
 
 namespace Nortavex.Business.Products.PriceMigration
 {

@@ -1,7 +1,6 @@
 using System;
 using OblaTec.BW2Browser;
 using OblaTec.BusinessSuite.Purchase.Documents;
-using OblaTec.BusinessSuite.Reports.ReportEngine;
 using Nortavex.Business.CRM.Documents;
 using Nortavex.Business.Common.ItemEmails;
 using Nortavex.Utils;

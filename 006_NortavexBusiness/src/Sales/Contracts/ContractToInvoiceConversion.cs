@@ -7,7 +7,6 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Sales.Documents;
 using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
-using OblaTec.BusinessSuite.SalesPurchaseBase.Documents.Conversion;
 using OblaTec.BW2Browser.Database;
 using static OblaTec.BW2Browser.Portal;
 using static Nortavex.Business.Constants;

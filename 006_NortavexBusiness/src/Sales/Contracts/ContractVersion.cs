@@ -12,7 +12,6 @@ using Nortavex.BW2Client.Extensions;
 using static Nortavex.Business.Constants;
 using static Nortavex.Business.Constants.Sales.Dimensions;
 using static Nortavex.Business.Constants.Sales.Objects;
-using Nortavex.Data.ContractVersion;
 
 namespace Nortavex.Business.Sales.Contracts
 {

@@ -4,7 +4,6 @@ using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Sales.Documents;
 using OblaTec.BusinessSuite.Sales.Documents.Items;
 using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
-using OblaTec.GUIRemote.Types;
 using static Nortavex.Business.Constants;
 using DocumentBase = OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase;
 

@@ -4,7 +4,6 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BusinessSuite;
-using OblaTec.GUIRemote.Types;
 
 namespace Nortavex.Business.Sales.Contracts
 {

@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
-using Nortavex.Business.Model;
 
 namespace Nortavex.Business.Sales.Contracts
 {

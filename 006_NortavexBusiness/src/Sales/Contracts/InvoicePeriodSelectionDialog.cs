@@ -6,7 +6,6 @@ using OblaTec.BW2Browser.Tools;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Nortavex.Business.General;
 
 #endregion Using Directives
 

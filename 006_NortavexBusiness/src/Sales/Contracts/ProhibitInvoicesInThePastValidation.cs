@@ -3,7 +3,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Nortavex.Business.Sales.Contracts.Invoices;
 
 #endregion Using Directives
 

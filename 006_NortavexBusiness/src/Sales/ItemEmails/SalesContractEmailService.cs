@@ -1,6 +1,5 @@
 namespace Nortavex.Business.Sales.ItemEmails
 {
-    using Nortavex.Business.CRM.Contract;
     using Nortavex.Business.CRM.Documents;
     using Nortavex.Business.Common;
     using Nortavex.Business.Common.HtmlTemplates;
@@ -8,7 +7,6 @@ namespace Nortavex.Business.Sales.ItemEmails
     using Nortavex.Business.SalesPurchase;
     using OblaTec.BusinessSuite.Sales.Documents;
     using OblaTec.BW2Browser;
-    using Nortavex.Items;
     using Nortavex.ObjectModel;
     using Nortavex.Utils;
     using System.Globalization;

@@ -9,7 +9,6 @@ namespace Nortavex.Business.Sales.ItemEmails
     using OblaTec.BusinessSuite.Sales.Documents;
     using OblaTec.BW2Browser;
     using OblaTec.BW2Browser.Database;
-    using Nortavex.Items;
     using Nortavex.ObjectModel;
     using Nortavex.Utils;
     using System.Globalization;

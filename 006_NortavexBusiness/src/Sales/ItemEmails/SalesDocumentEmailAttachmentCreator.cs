@@ -1,6 +1,5 @@
 namespace Nortavex.Business.Sales.ItemEmails
 {
-    using Nortavex.Business.Auxiliaries;
     using Nortavex.Business.CRM.Activity;
     using Nortavex.Business.CRM.Documents;
     using Nortavex.Business.Common.ItemEmails;

@@ -1,6 +1,5 @@
 namespace Nortavex.Business.Sales.ItemEmails
 {
-    using Nortavex.Business.Accounts;
     using Nortavex.Business.CRM.Activity;
     using Nortavex.Business.CRM.Documents;
     using Nortavex.Business.Common;
@@ -11,7 +10,6 @@ namespace Nortavex.Business.Sales.ItemEmails
     using OblaTec.BusinessSuite.Sales.Documents;
     using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
     using OblaTec.BW2Browser;
-    using Nortavex.Items;
     using Nortavex.ObjectModel;
     using Nortavex.Utils;
     using System;

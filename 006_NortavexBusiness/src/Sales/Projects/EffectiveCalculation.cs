@@ -5,12 +5,7 @@ using OblaTec.BusinessSuite.Sales.Documents;
 using Nortavex.DocumentServer;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Products;
-using OblaTec.BW2Browser.UI;
-using Nortavex.DocumetTemplating;
-using Nortavex.DatabaseQuery;
 using static Nortavex.Business.Constants;
-using Nortavex.Business.Scripting;
-using Nortavex.BusinessObject;
 using static Nortavex.Business.Constants.Sales;
 
 namespace Nortavex.Business.Sales.Projects

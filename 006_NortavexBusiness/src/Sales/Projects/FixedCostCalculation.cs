@@ -5,14 +5,9 @@ using OblaTec.BusinessSuite.Sales.Documents;
 using Nortavex.DocumentServer;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Products;
-using OblaTec.BW2Browser.UI;
 using System;
-using Nortavex.DocumetTemplating;
-using Nortavex.DatabaseQuery;
 using static Nortavex.Business.Constants;
 using OblaTec.BW2Browser.Infos;
-using Nortavex.Business.Scripting;
-using Nortavex.BusinessObject;
 using Nortavex.Business;
 using static Nortavex.Business.Constants.Sales;
 

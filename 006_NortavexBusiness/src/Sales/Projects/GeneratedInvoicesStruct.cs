@@ -5,13 +5,11 @@ namespace Nortavex.Business.Sales.Projects
    using OblaTec.BW2Browser.Database;
 
    using OblaTec.BW2Browser;
-   using OblaTec.BW2Browser.Sessions;
    using OblaTec.BW2Browser.BusinessObjects;
 
    using OblaTec.BusinessSuite;
    using OblaTec.BusinessSuite.Sales;
    using OblaTec.BusinessSuite.Sales.Documents;
-   using OblaTec.BusinessSuite.Sales.Projects;
 
    /// <summary>
    /// One generated invoice, the script that stores it, and its lines.

@@ -4,13 +4,9 @@ namespace Nortavex.Business.Sales.Projects
 
    using OblaTec.BW2Browser;
    using OblaTec.BW2Browser.Database;
-   using OblaTec.BW2Browser.ModelProviders;
-   using OblaTec.BW2Browser.Sessions;
 
    using OblaTec.BusinessSuite;
 
-   using Nortavex.Core.Extensions;
-   using Nortavex.Localization;
    using BusinessItem = OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 
    /// <summary>

@@ -1,9 +1,7 @@
 using OblaTec.BusinessSuite.Projects;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Lib;
 using OblaTec.BW2Browser.Tools;
-using OblaTec.BW2Browser.UI;
 using System;
 using System.Collections.Generic;
 using System.Linq;

@@ -1,17 +1,13 @@
 using OblaTec.BusinessSuite.Projects;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Lib;
 using OblaTec.BW2Browser.Tools;
 using System;
 using System.Collections.Generic;
 using Nortavex.Business;
 using static Nortavex.Business.Constants;
 using static Nortavex.Business.Constants.Sales;
-using Nortavex.Business.Scripting;
-using Nortavex.DatabaseQuery;
 using Nortavex.DocumentServer;
-using Nortavex.DocumetTemplating;
 
 namespace Nortavex.Business.Sales.Projects
 {

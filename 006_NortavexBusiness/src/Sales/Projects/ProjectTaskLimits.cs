@@ -1,6 +1,5 @@
 namespace Nortavex.Business.Sales.Projects
 {
-   using OblaTec.BusinessSuite.Financial;
 
    /// <summary>
    /// Limit and running sum for one project task.

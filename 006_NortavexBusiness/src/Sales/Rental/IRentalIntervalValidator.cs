@@ -3,12 +3,8 @@ namespace Nortavex.Business.Sales.Rental
    using System;
 
    using OblaTec.BW2Browser.Database;
-   using OblaTec.BusinessSuite.Sales.Documents.Extensions;
-   using Nortavex.Core.Extensions;
 
    using OblaTec.BW2Browser.BusinessObjects;
-   using OblaTec.BusinessSuite.Sales.Rentals;
-   using Nortavex.Logging;
 
    /// <summary>
    /// Checks rental and pause intervals, with Assert methods for each check.

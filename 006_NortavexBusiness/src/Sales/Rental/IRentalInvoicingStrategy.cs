@@ -1,6 +1,4 @@
 using System.Collections.Generic;
-using Nortavex.Business.Sales.Factories;
-using Nortavex.Services.Rentals;
 
 namespace Nortavex.Business.Sales.Rental
 {

@@ -1,6 +1,5 @@
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Forms;
-using Nortavex.Business.Sales.Factories;
 
 namespace Nortavex.Business.Sales.Rental
 {

@@ -1,8 +1,6 @@
 namespace Nortavex.Business.Sales.Rental
 {
    using OblaTec.BW2Browser.Database;
-   using OblaTec.BusinessSuite.Sales.Rentals;
-   using Nortavex.Services.Rentals;
 
    /// <summary>
    /// Keeps pause interval changes and writes them to a script.

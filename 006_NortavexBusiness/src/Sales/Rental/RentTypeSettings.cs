@@ -1,7 +1,5 @@
 namespace Nortavex.Business.Sales.Rental
 {
-    using Nortavex.Business.CRM.Sales.SalesDocuments;
-    using Nortavex.Business.Rentals;
     using OblaTec.BusinessSuite;
     using OblaTec.BW2Browser.BusinessObjects;
     using OblaTec.BW2Browser.Controls;

@@ -19,7 +19,6 @@ using Nortavex.Business;
 using static Nortavex.Business.Constants.CustomerServices;
 using static Nortavex.Business.Constants.Sales;
 using Nortavex.Business.CustomerServices.Rental;
-using Nortavex.Controls.RsTimePicker;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
 

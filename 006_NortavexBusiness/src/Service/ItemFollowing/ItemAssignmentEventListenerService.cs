@@ -11,7 +11,6 @@ using OblaTec.BW2Global;
 using Nortavex.Business.Common.ItemFollowing;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Diagnostics.Extensions;
-using Constants;
 
 namespace Nortavex.Business.Service.ItemFollowing
 {

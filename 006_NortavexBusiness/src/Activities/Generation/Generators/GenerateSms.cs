@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using OblaTec.BusinessSuite.Activities;
-using OblaTec.BusinessSuite.Activities.Common;
 using OblaTec.BW2Browser.Database;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Activities.Generation.Common;

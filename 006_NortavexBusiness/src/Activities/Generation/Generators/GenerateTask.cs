@@ -4,7 +4,6 @@ using Nortavex.Business.Activities.Generation.Templates;
 using Nortavex.BW2Client.Extensions;
 
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.CRM.Activity.Templates;
 
 namespace Nortavex.Business.Activities.Generation.Generators
 {

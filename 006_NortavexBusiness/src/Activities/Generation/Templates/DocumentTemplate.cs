@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using OblaTec.BusinessSuite.Activities.Common;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Business.Activities.Generation.Common;

@@ -3,7 +3,6 @@ using System.Collections;
 using System.Linq;
 using System.Collections.Generic;
 using System.Diagnostics;
-using OblaTec.BusinessSuite.Business;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser;

@@ -1,6 +1,4 @@
 using BW2Client;
-using BW2Client.ActiveDirectory.Email;
-using BW2Client.Exceptions.DocumentsAndRecords.Searching;
 using BW2Global;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
@@ -11,7 +9,6 @@ using System;
 
 using static Nortavex.Business.Constants.Activities;
 using Nortavex.Business.CRM.Activity.Appointments.Booking;
-using Nortavex.Controls.Appointments;
 
 namespace Nortavex.Business.CRM.Activity.Appointments
 {

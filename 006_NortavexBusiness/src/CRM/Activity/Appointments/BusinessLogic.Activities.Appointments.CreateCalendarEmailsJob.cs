@@ -1,7 +1,4 @@
 using BW2Client;
-using BW2Client.ActiveDirectory.Email;
-using BW2Client.BusinessLogic.CRM;
-using BW2Client.Exceptions.DocumentsAndRecords.Searching;
 using BW2Global;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
@@ -12,7 +9,6 @@ using System;
 
 using static Nortavex.Business.Constants.Activities;
 using Nortavex.Business.CRM.Activity.Appointments.AttendeeEvents;
-using Nortavex.Controls.Appointments;
 
 namespace Nortavex.Business.CRM.Activity.Appointments
 {

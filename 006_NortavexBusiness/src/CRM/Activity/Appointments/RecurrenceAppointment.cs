@@ -10,7 +10,6 @@ using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.Activity.Appointments.AttendeeEvents;
 using Nortavex.Business.Common;
 using Nortavex.Business.Recurrence;
-using Nortavex.Controls.CalendarControl;
 using Nortavex.ObjectModel;
 using OblaTec.BW2Browser.Tools;
 

@@ -17,7 +17,6 @@ using Nortavex.Controls.Dashboard.DataSource;
 using Nortavex.Controls.Scheduler;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.Projects.CampaignTargetGeneration;
-using Nortavex.Business.Extensions;
 using Nortavex.ObjectModel;
 using Nortavex.Workflows;
 using OblaTec.BusinessSuite.Projects;

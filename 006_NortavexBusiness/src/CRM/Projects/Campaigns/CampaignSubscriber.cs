@@ -9,9 +9,7 @@ using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Common;
-using OblaTec.BusinessSuite.Common.Logging;
 using Verification = OblaTec.BusinessSuite.Common.Verification;
-using Nortavex.Common.Util;
 
 #endregion
 

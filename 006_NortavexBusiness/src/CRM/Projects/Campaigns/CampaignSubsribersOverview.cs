@@ -7,9 +7,7 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Common;
-using OblaTec.BusinessSuite.Common.Logging;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Shared.Utility.Logging.Helpers;
 using Verification = OblaTec.BusinessSuite.Common.Verification;
 using MethodInvoker = System.Windows.Forms.MethodInvoker;
 

@@ -7,8 +7,6 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
    using System.Threading.Tasks;
    using OblaTec.BW2Browser;
    using OblaTec.BW2Browser.BusinessObjects;
-   using Nortavex.Controls.Explorer.Desktop;
-   using Nortavex.Controls.Explorer.Desktop.OverdueItem;
 
    /// <summary>
    /// Controller for one desktop tile, typed by the view info it produces.

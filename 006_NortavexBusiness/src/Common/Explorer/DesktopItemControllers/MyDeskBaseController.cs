@@ -7,7 +7,6 @@ using Nortavex.Controls.Explorer.DesktopItemViews;
 using Nortavex.Controls.Explorer;
 using System.Drawing;
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Business.Customizations;
 using Nortavex.Utils;
 using Nortavex.BW2Client.Extensions;
 using System.Threading.Tasks;

@@ -3,9 +3,7 @@ namespace Nortavex.Business.ERP.SalesTargets.Aggregation
    using OblaTec.BW2Browser;
    using OblaTec.BW2Browser.BusinessObjects;
    using OblaTec.BW2Browser.Database;
-   using OblaTec.BW2Browser.ValueControls;
    using OblaTec.BusinessSuite;
-   using OblaTec.BusinessSuite.Financial;
    using OblaTec.BusinessSuite.Sales;
 
    using Nortavex.Business.ERP.SalesTargets;

@@ -4,7 +4,6 @@ using System.Linq;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.Business.Warehouse.Planning;
 using Nortavex.Diagnostics;
-using Nortavex.Shared.Warehouse.Planning;
 
 namespace Nortavex.Business.Job.Warehouse.Planning
 {

@@ -2,12 +2,9 @@ using System.Collections.Generic;
 using System.Threading.Tasks;
 
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.BW2Client.Controls;
 using Nortavex.Utils;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.BW2Client.Controls.ActiveControlsManaging;
 using Newtonsoft.Json;
-using Nortavex.Controls.CalendarControl;
 using Nortavex.Controls;
 
 namespace Nortavex.BusinessExtensions.Activities

@@ -3,11 +3,9 @@ using System.Collections.Generic;
 using System.Windows.Forms;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls.Preview.Activity;
-using Nortavex.Previews.Factories;
 using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Nortavex.Shared.Capabilities;
 using Capabilities = Nortavex.Shared.Capabilities.Capabilities;
 using ObjectsProject = Nortavex.Shared.Objects.Project;
 

@@ -1,7 +1,5 @@
 using Nortavex.Controls.Preview.Activity;
-using Nortavex.IntegrationLayer.Contract.Private.Models.Filters;
 using Nortavex.ObjectModel;
-using Nortavex.Previews.Helpers;
 using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
 using System.Collections.Generic;
@@ -9,17 +7,11 @@ using System.Linq;
 using System.Linq.Expressions;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
-using OblaTec.BW2Global.Tracing;
-using OblaTec.BW2Reporting;
-using OblaTec.Licensing;
 using Csla;
-using Nortavex.Business.Preview.Activity.TelephonyHistory;
-using Nortavex.Previews.Parameters;
 using Constants = Nortavex.Business.Common.Constants;
 using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using Nortavex.Previews.Previewer;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.ObjectModel.Globalization;
 
 namespace Nortavex.Business.Preview.Activity.Email
 {

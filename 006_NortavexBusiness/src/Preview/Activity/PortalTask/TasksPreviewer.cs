@@ -7,8 +7,6 @@ using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
 using Nortavex.Previews.Models;
-using Nortavex.Previews.Models.ViewTypes;
-using Nortavex.Previews.Models.GridFilters;
 
 namespace Nortavex.Business.Preview.Activity.PortalTask
 {

@@ -1,12 +1,10 @@
 using System.Collections.Generic;
 
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Model;
 using OblaTec.BusinessSuite.Activities;
 
 using Nortavex.ObjectModel;
 using Nortavex.Previews.Models;
-using Nortavex.Previews.Models.ListOfItems;
 
 namespace Nortavex.Business.Preview.Activity.PotalTask
 {

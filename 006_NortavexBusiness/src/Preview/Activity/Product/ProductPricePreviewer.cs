@@ -2,15 +2,12 @@ using System.Collections.Generic;
 using System.Threading.Tasks;
 
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.GlobalFunctions;
 
 using Nortavex.Business.FinancialMessages;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Previews;
 using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews.Models;
-using Nortavex.Previews.Models.GridFilters;
-using Nortavex.Previews.Models.ViewTypes;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
 
 namespace Nortavex.Business.Preview.Activity.Product

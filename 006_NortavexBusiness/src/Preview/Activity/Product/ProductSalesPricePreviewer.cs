@@ -1,7 +1,5 @@
 using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews.Models;
-using Nortavex.Previews.Models.GridFilters;
-using Nortavex.Previews.Models.ViewTypes;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
 
 namespace Nortavex.Business.Preview.Activity.Product

@@ -5,7 +5,6 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
-using OblaTec.BW2Browser.UXEmulator;
 using OblaTec.BW2Global;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.BW2Client.Extensions.Grid;

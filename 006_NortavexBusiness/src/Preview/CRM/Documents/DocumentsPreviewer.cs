@@ -4,27 +4,17 @@ using System.Data.SqlClient;
 using System.Linq;
 using System.Web;
 
-using OblaTec.BusinessSuite.Controls.ListOfItems;
-using OblaTec.BW2Browser.Menus;
-using BW2Global.Services.DataAccess.Linq;
-using OblaTec.BWControls.Activity;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BWControls.DetailWindow;
-using OblaTec.BWControls.LayoutWindow;
 using Nortavex;
 using Nortavex.Controls.ListOfItems;
 using Nortavex.Controls.ListOfItems.Grid;
 using Nortavex.Previews.Models;
 using Nortavex.Controls;
 using Nortavex.Controls.Preview.Activity;
-using Nortavex.Previews.Models.ListOfItems;
-using Nortavex.Previews.Models.ListOfItems.Grid;
-using Nortavex.Previews.Models.Previewer;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Nortavex.Controls.Document;
 using Nortavex.Business;
 using Nortavex.BW2Client.Extensions;
 

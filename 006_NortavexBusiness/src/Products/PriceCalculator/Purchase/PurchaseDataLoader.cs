@@ -1,4 +1,3 @@
-using OblaTec.Resources;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.BusinessObjects;
 using System;

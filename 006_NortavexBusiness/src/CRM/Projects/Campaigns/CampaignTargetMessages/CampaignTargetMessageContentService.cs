@@ -4,7 +4,6 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Messaging;
 using Nortavex.Business;
 using Nortavex.Business.Common;
 using Nortavex.Business.Common.HtmlTemplates;

@@ -10,16 +10,11 @@ using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business;
 using static Nortavex.Business.Constants;
-using Nortavex.Business.Common.Explorer.Widgets;
-using Nortavex.Common.ExceptionManager;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews;
 using Nortavex.Controls.Explorer.DesktopItemViews.Commerce;
-using Nortavex.Controls.Explorer.DesktopItemViews.Creation;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
-using Nortavex.Controls.Invoice;
 using Nortavex.ObjectModel;
-using Nortavex.Shared.QueryModel;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Commerce
 {

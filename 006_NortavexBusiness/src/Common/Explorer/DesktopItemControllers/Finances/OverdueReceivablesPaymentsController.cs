@@ -12,9 +12,7 @@ using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews.Finances;
 using Nortavex.Business;
 using System.Linq;
-using Nortavex.Business.Services.Model.Extensions;
 using Nortavex.ObjectModel;
-using Nortavex.Business.Characteristics;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Finances
 {

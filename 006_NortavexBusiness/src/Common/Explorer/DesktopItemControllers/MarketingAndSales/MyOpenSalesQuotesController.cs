@@ -9,16 +9,12 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Config;
 using static Nortavex.Business.Constants;
 using Nortavex.Controls.CompanySite;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
 using Nortavex.Controls.Explorer.DesktopItemViews.MarketingAndSales;
 using Nortavex.ObjectModel;
-using Nortavex.Shared;
-using Nortavex.Validation.Extensions;
-using Nortavex.Business.Common.Explorer.Roles;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndSales
 {

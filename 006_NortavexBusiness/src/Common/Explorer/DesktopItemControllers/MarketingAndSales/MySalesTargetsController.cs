@@ -1,4 +1,3 @@
-using OblaTec.BW2Browser.ObjectModel.Fields;
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;

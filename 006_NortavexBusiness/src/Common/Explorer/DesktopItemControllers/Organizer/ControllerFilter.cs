@@ -4,7 +4,6 @@ using System.Threading;
 using Nortavex.Controls.Explorer.DesktopItemViews;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
 using OblaTec.BW2Browser;
-using Nortavex.Shared.QueryModel;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
 {

@@ -1,7 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Scripting;
-using OblaTec.BW2Browser.Search.SearchBO;
 using Nortavex.BW2Client.Extensions;
 using static Nortavex.Business.Constants.Activities;
 using static Nortavex.Business.Constants.Organization;
@@ -17,7 +15,6 @@ using System.Data;
 using System.Drawing;
 using System.Linq;
 using System.Threading.Tasks;
-using Nortavex.Common.Reports;
 using OblaTec.BusinessSuite;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer

@@ -5,24 +5,16 @@ using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
 using Nortavex.Controls.Explorer.DesktopItemViews.Organizer;
 using Nortavex.ObjectModel;
-using Nortavex.ObjectModel.SqlTemplates;
 using System;
 using System.Drawing;
 using OblaTec.BusinessSuite.Activities;
-using OblaTec.BusinessSuite.Classes;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2BrowserInternal;
-using OblaTec.BW2Client.Client;
-using Nortavex.Connectivity.EBilling.Classes;
 using CommandOptions = OblaTec.BW2Browser.CommandOptions;
 using Nortavex.BW2Client.Extensions;
 using System.Threading.Tasks;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
-using Nortavex.Structures;
-using Nortavex.BW2Client.Client;
-using Nortavex.Business.Classes.Explorer;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
 {

@@ -15,8 +15,6 @@ using Nortavex.BW2Client.Extensions;
 using System.Collections;
 using System.Collections.Generic;
 using System.Linq;
-using OblaTec.BW2BrowserInternal;
-using Nortavex.Structures;
 using System.Globalization;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer

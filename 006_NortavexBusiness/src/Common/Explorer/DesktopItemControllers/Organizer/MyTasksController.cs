@@ -8,8 +8,6 @@ using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
 using Nortavex.Controls.Explorer.DesktopItemViews.Organizer;
-using Nortavex.Business.Characteristics;
-using Nortavex.Business.Services.Model.Dates;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer

@@ -1,6 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Scripting;
 using Nortavex.BW2Client.Extensions;
 using static Nortavex.Business.Constants.CustomerServices;
 using static Nortavex.Business.Constants.Organization;
@@ -22,7 +21,6 @@ using ReasonType = Nortavex.Controls.ResourceDisposition.TimeReasonType;
 using ViewReasonType = Nortavex.Controls.Explorer.DesktopItemViews.Organizer.TimeReasonType;
 using PeriodInfo = Nortavex.Controls.ResourceDisposition.TimePeriodInfo;
 using ViewPeriodInfo = Nortavex.Controls.Explorer.DesktopItemViews.Organizer.TimePeriodInfo;
-using Nortavex.Common.Reports;
 using OblaTec.BusinessSuite;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer

@@ -5,16 +5,12 @@ using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.CRM.Opportunity;
 using Nortavex.Business.Constants.CRM;
 using static Nortavex.Business.Constants.CustomerServices;
-using Nortavex.Controls.CalendarControl;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews;
 using Nortavex.Controls.Explorer.DesktopItemViews.ServiceManagement;
-using Nortavex.Extensions;
 using Nortavex.ObjectModel;
-using Nortavex.Shared.Configuration;
 using Nortavex.Utils;
 using Constants = Nortavex.Business.Constants;
 

@@ -8,7 +8,6 @@ using Nortavex.Controls.Explorer.NotificationCenter;
 using Nortavex.Controls.Explorer.NotificationCenter.Alerts;
 using Nortavex.Controls.Helpers;
 using Nortavex.Utils;
-using Nortavex.Controls.Base;
 
 namespace Nortavex.Business.Common.Explorer.NotificationCenter.Alerts;
 

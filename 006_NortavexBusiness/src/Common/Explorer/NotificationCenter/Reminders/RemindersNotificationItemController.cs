@@ -11,7 +11,6 @@ using Nortavex.Controls.Explorer.NotificationCenter;
 using Nortavex.Controls.Explorer.NotificationCenter.Reminders;
 using Nortavex.Controls.Helpers;
 using Nortavex.Utils;
-using Nortavex.Controls.Base;
 
 namespace Nortavex.Business.Common.Explorer.NotificationCenter.Reminders;
 

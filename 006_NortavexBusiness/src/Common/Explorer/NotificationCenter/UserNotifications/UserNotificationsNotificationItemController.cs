@@ -11,7 +11,6 @@ using Nortavex.Controls.Explorer.NotificationCenter.UserNotifications;
 using Nortavex.Controls.Helpers;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;
-using Nortavex.WinUtils;
 
 namespace Nortavex.Business.Common.Explorer.NotificationCenter.UserNotifications
 {
