@@ -32,6 +32,25 @@ namespace Nortavex
             get { return End - Start; }
         }
 
+        /// <summary>
+        /// An interval without an end: its End is DateTime.MaxValue (how open-ended periods are
+        /// kept, e.g. a rental object's disposition).
+        /// </summary>
+        public bool IsOpen
+        {
+            get { return End == DateTime.MaxValue; }
+        }
+
+        /// <summary>
+        /// The part both intervals cover; Empty when they do not overlap.
+        /// </summary>
+        public DateTimeInterval GetIntersection(DateTimeInterval other)
+        {
+            DateTime start = Start > other.Start ? Start : other.Start;
+            DateTime end = End < other.End ? End : other.End;
+            return start < end ? new DateTimeInterval(start, end) : Empty;
+        }
+
         public bool Contains(DateTime d)
         {
             return Start <= d && End > d;

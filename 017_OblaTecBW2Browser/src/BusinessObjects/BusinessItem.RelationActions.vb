@@ -27,5 +27,22 @@ Namespace BusinessObjects
             Return Task.CompletedTask
         End Function
 
+        ''' <summary>
+        ''' Adds to the script one relation item of relationItemGuid per id in tagIds, linking this
+        ''' item and the id through the two relation properties. Items that manage relations
+        ''' override it; the base item manages none.
+        ''' </summary>
+        Public Overridable Sub AddRelationToDBScipt(ByVal dbs As Database.DBScript, ByVal firstRelationPropertyName As String, ByVal secondRelationPropertyName As String, ByVal relationItemGuid As String, ByVal tagIds() As Long, ByVal propertiesWithValues As Dictionary(Of String, Object))
+            Throw New NotSupportedException("This item does not manage relations.")
+        End Sub
+
+        ''' <summary>
+        ''' Deletes the relation items in tableName that link this item to the ids in tagIds. Items
+        ''' that manage relations override it; the base item manages none.
+        ''' </summary>
+        Public Overridable Sub RemoveRelation(ByVal firstRelationPropertyName As String, ByVal secondRelationPropertyName As String, ByVal tableName As String, ByVal tagIds() As Long)
+            Throw New NotSupportedException("This item does not manage relations.")
+        End Sub
+
     End Class
 End Namespace

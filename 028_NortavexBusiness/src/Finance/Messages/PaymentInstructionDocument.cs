@@ -1,10 +1,27 @@
+using System.Collections.Generic;
+
 namespace Nortavex.Business.Finance.Messages
 {
     /// <summary>
-    /// The data of one payment order message, as the payment data provider gathers it.
+    /// The data of one payment order message, as the payment data provider gathers it: one line
+    /// per payment.
     /// </summary>
     public class PaymentInstructionDocument
     {
+        private readonly List<PaymentInstructionLine> lines = new List<PaymentInstructionLine>();
+
         public string MessageUniqueId { get; set; }
+
+        public IReadOnlyList<PaymentInstructionLine> Lines => lines;
+
+        /// <summary>
+        /// Adds a new, empty line to the document and returns it.
+        /// </summary>
+        public PaymentInstructionLine CreateLine()
+        {
+            var line = new PaymentInstructionLine();
+            lines.Add(line);
+            return line;
+        }
     }
 }
