@@ -125,7 +125,7 @@ namespace Nortavex.Business.Common
             }
 
             var itemsTable = portal.GetTableNoCacheUpdate(info.SQL);
-            var firstColumn = itemsTable.Columns[0];
+            var firstColumn = itemsTable.Columns.get_Column(0);
 
             // If the first column is not an id column, the query returns one scalar count, and an
             // empty result counts as zero. Otherwise every row is an item id, and the count
@@ -176,20 +176,20 @@ namespace Nortavex.Business.Common
             tagFoldersCountersEnabled = true;
             var tagFolders = new Dictionary<long, HashSet<long>>();
 
-            if (!itemsTable.Columns.Exists( "Tag_ID"))
+            if (!itemsTable.Columns["Tag_ID"])
             {
                 throw new ArgumentException("SQL");
             }
 
-            var countColumn = itemsTable.Columns[0];
+            var countColumn = itemsTable.Columns.get_Column(0);
 
-            var tagIdColumn = itemsTable.Columns["Tag_ID"];
+            var tagIdColumn = itemsTable.Columns.get_Column("Tag_ID");
 
             // The item id column is the first column that is not Tag_ID. If Tag_ID is the only
             // column, column 0 (Tag_ID itself) is used.
             for (var i = 0; i < itemsTable.Columns.Count; i++)
             {
-                var column = itemsTable.Columns[i];
+                var column = itemsTable.Columns.get_Column(i);
                 if (tagIdColumn != column)
                 {
                     countColumn = column;
@@ -472,7 +472,7 @@ namespace Nortavex.Business.Common
                 if (item.Value.ColumnIdName.IsEmpty())
                 {
                     var itemsTable = portal.GetTableNoCacheUpdate(item.Info.SQL);
-                    var newCount = itemsTable.RowCount == 0 ? 0 : itemsTable.GetValueAsInt32(0, itemsTable.Columns[0].Name);
+                    var newCount = itemsTable.RowCount == 0 ? 0 : itemsTable.GetValueAsInt32(0, itemsTable.Columns.get_Column(0).Name);
 
                     if (item.Value.Count == newCount)
                     {

@@ -58,7 +58,7 @@ public class ManageRelationService : IManageRelationService
         {
             // A missing "AdditionalProperties" entry falls back to an empty dictionary, so the
             // save step always gets a non-null map.
-            var additionalProps = (Dictionary<string, object>?)actionMenuItem.Parent.CustomData["AdditionalProperties"] ?? [];
+            var additionalProps = (Dictionary<string, object>?)actionMenuItem.Parent["AdditionalProperties"] ?? [];
             SaveRelations(relatedItemIds, values, relationObjectGuid, callingGuid, additionalProps, processWithBusinessItem);
         }
         else if (action == "remove")

@@ -42,7 +42,7 @@ namespace Nortavex.Business.Common
             ControlName = controlName;
             if (owner is not null && !owner.IsClosed)
             {
-                tagInputControl = owner.Host?.Control(controlName) as TagInputControl;
+                tagInputControl = owner.Host?[controlName] as TagInputControl;
             }
         }
 

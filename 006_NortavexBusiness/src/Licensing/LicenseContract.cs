@@ -29,7 +29,7 @@ namespace Nortavex.Business.Licensing
             if (this.Host != null)
             {
                 var licenseContractRepresentationService = this.GetLicenseContractRepresentationService();
-                var spreadSheetControl = (SpreadSheetControl)this.Host.Control[ItemsSpreadsheetName];
+                var spreadSheetControl = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
 
                 DateTime earliestAvailableStartDate = licenseContractRepresentationService.GetEarliestAvailableStartDate(spreadSheetControl, this.state);
                 // A start date earlier than the earliest allowed one is moved forward before

@@ -168,7 +168,7 @@ namespace Nortavex.Business.Licensing
 
         private void PrintLicenseContract(string spreadSheetControlName)
         {
-            SpreadSheetControl ss = (SpreadSheetControl)this.Host.Control(spreadSheetControlName);
+            SpreadSheetControl ss = (SpreadSheetControl)this.Host[spreadSheetControlName];
             if (ss == null)
             {
                 return;
@@ -192,7 +192,7 @@ namespace Nortavex.Business.Licensing
         {
             if (this.Host != null)
             {
-                var ss = (SpreadSheetControl)this.Host.Control(ItemsSpreadsheetName);
+                var ss = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
 
                 if (ss != null)
                 {
@@ -251,7 +251,7 @@ namespace Nortavex.Business.Licensing
                 return;
             }
 
-            SpreadSheetControl ss = (SpreadSheetControl)this.Host.Control(ItemsSpreadsheetName);
+            SpreadSheetControl ss = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
             if (ss == null)
             {
                 return;
@@ -283,12 +283,12 @@ namespace Nortavex.Business.Licensing
 
             // With no spreadsheet shown there are no edited items to write, so only the base save
             // runs.
-            if (this.Host == null || this.Host.Control(ItemsSpreadsheetName) == null)
+            if (this.Host == null || this.Host[ItemsSpreadsheetName] == null)
             {
                 return;
             }
 
-            SpreadSheetControl ss = (SpreadSheetControl)this.Host.Control(ItemsSpreadsheetName);
+            SpreadSheetControl ss = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
             this.GetLicenseContractRepresentationService().SaveContractToDbScript(this, dbs, ss, this.state);
         }
 
@@ -299,7 +299,7 @@ namespace Nortavex.Business.Licensing
                 return;
             }
 
-            var ss = (SpreadSheetControl)this.Host.Control(ItemsSpreadsheetName);
+            var ss = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
 
             this.GetLicenseContractRepresentationService().UpdateContractProperties(this, ss, this.state);
         }

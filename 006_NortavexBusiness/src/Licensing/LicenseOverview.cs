@@ -274,7 +274,7 @@ UNION ALL
 
             // Both spreadsheets receive their own menus in one new toolbar cell. A spreadsheet
             // missing from the layout simply gets no buttons.
-            Controls.SpreadSheet.SpreadSheetControl ssc = (Controls.SpreadSheet.SpreadSheetControl)Host.get_Control(ActiveContractSpreadsheetName);
+            Controls.SpreadSheet.SpreadSheetControl ssc = (Controls.SpreadSheet.SpreadSheetControl)Host[ActiveContractSpreadsheetName];
             if (ssc != null) {
                 ToolBar toolbar = ssc.ToolBar;
                 int cell = toolbar.AddCell(false);
@@ -283,7 +283,7 @@ UNION ALL
                 toolbar.Add(Menus["PrintLicenseContract"], true, cell);
             }
 
-            ssc = (Controls.SpreadSheet.SpreadSheetControl)Host.get_Control(InProcessContractSpreadsheetName);
+            ssc = (Controls.SpreadSheet.SpreadSheetControl)Host[InProcessContractSpreadsheetName];
             if (ssc != null) {
                 ToolBar toolbar = ssc.ToolBar;
                 int cell = toolbar.AddCell(false);
@@ -337,7 +337,7 @@ UNION ALL
                 return;
             }
 
-            Controls.SpreadSheet.SpreadSheetControl ssc = (Controls.SpreadSheet.SpreadSheetControl)Host.get_Control(spreadsheetControlName);
+            Controls.SpreadSheet.SpreadSheetControl ssc = (Controls.SpreadSheet.SpreadSheetControl)Host[spreadsheetControlName];
             if (ssc == null) {
                 return;
             }
@@ -383,7 +383,7 @@ UNION ALL
                 return null;
             }
 
-            SpreadSheetControl ssc = (SpreadSheetControl)Host.get_Control(spreadsheetControlName);
+            SpreadSheetControl ssc = (SpreadSheetControl)Host[spreadsheetControlName];
             if (ssc == null) {
                 return null;
             }
@@ -408,7 +408,7 @@ UNION ALL
         private void SaveLicenseContractInProcess() {
             var service = GetLicenseContractRepresentationService();
 
-            var ssc = (SpreadSheetControl)Host.get_Control(InProcessContractSpreadsheetName);
+            var ssc = (SpreadSheetControl)Host[InProcessContractSpreadsheetName];
             var earliestAvailableStartDate = service.GetEarliestAvailableStartDate(ssc, state);
             if (service.GetCurrentStartDate(ssc) < earliestAvailableStartDate) {
                 service.SetCurrentStartDate(ssc, earliestAvailableStartDate);
@@ -481,7 +481,7 @@ UNION ALL
             }
 
             if ("SendLicenseRequest".Equals(Key)) {
-                Controls.SpreadSheet.SpreadSheetControl ssc = (Controls.SpreadSheet.SpreadSheetControl)Host.get_Control(InProcessContractSpreadsheetName);
+                Controls.SpreadSheet.SpreadSheetControl ssc = (Controls.SpreadSheet.SpreadSheetControl)Host[InProcessContractSpreadsheetName];
                 // Unsaved edits must be saved or discarded before sending. Cancel throws
                 // BW2CancelledException, which stops the send.
                 if (ssc != null && ssc.Modified) {
@@ -550,7 +550,7 @@ UNION ALL
         }
 
         private void PrintLicenseContract(string spreadSheetControlName) {
-            Controls.SpreadSheet.SpreadSheetControl ssc = (Controls.SpreadSheet.SpreadSheetControl)Host.get_Control(spreadSheetControlName);
+            Controls.SpreadSheet.SpreadSheetControl ssc = (Controls.SpreadSheet.SpreadSheetControl)Host[spreadSheetControlName];
             if (ssc == null) {
                 return;
             }
@@ -774,7 +774,7 @@ WHERE NOT LicenseContractItem_LicensePackage_ID IS NULL)", Constants.Security.Ob
             UpdateContractIdsAndAmounts();
             // After creation the request page is brought to the front. This assumes the request
             // spreadsheet exists on the form.
-            var ssc = (Controls.SpreadSheet.SpreadSheetControl)Host.get_Control(InProcessContractSpreadsheetName);
+            var ssc = (Controls.SpreadSheet.SpreadSheetControl)Host[InProcessContractSpreadsheetName];
             ssc.Page.Container.SetActivePage(ssc.Page.Key);
         }
 

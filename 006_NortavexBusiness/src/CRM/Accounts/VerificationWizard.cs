@@ -125,7 +125,7 @@ namespace Nortavex.Business.CRM.Accounts
             // "<field> IN (5, 7)", with each id rendered by CDBStr.
             if (this.candidateIds != null && this.candidateIds.Count() > 0)
             {
-                var grid = (TreeGrid)this.Host.get_Control(this.GridName);
+                var grid = (TreeGrid)this.Host[this.GridName];
                 var ids = string.Join(", ", this.candidateIds.Select(id => id.CDBStr()));
                 grid.SQLRestriction = this.SqlFieldName + " IN (" + ids + ")";
             }
@@ -141,7 +141,7 @@ namespace Nortavex.Business.CRM.Accounts
                 || sender.Name == this.GridName && e is TreeGrid.DoubleClickRow)
             {
                 e.Handled = true;
-                var grid = (TreeGrid)this.Host.get_Control(this.GridName);
+                var grid = (TreeGrid)this.Host[this.GridName];
                 this.SelectedItemUniqueId = new ItemUniqueId(grid.SelectedItemID, grid.SelectedItemBOID);
                 this.DialogResult = BW2DialogResult.OK;
             }

@@ -69,14 +69,14 @@ namespace Nortavex.Business.CRM.Activity
             base.OnBeforeLayout();
             // The grid is restricted to conflict ids; the always-present 0 keeps the list
             // non-empty, and "0 = 1" shows no rows when there are no conflicts.
-            if (this.Host.Control(ConflictingAppointmentTreeGridName) is TreeGrid appointmentGrid)
+            if (this.Host[ConflictingAppointmentTreeGridName] is TreeGrid appointmentGrid)
             {
                 appointmentGrid.SQLRestriction = this.conflictingAppointments.Any()
                     ? $"Activity_ID IN (0, {string.Join(",", this.conflictingAppointments.Select(x => x.UniqueId.Id))})"
                     : "0 = 1";
             }
 
-            if (this.Host.Control(AttendeesTreeGridName) is TreeGrid attendeeGrid)
+            if (this.Host[AttendeesTreeGridName] is TreeGrid attendeeGrid)
             {
                 // Same pattern for attendees: with no ids the grid is empty instead of
                 // unrestricted.

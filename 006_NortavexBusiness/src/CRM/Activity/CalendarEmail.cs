@@ -315,7 +315,7 @@ namespace Nortavex.Business.CRM.Activity
 				{
 					var treeGrid = (TreeGrid) sharedactions.CallingObject;
 					var rowIndex = treeGrid.InnerTable.GetRowIndex(ItemID, treeGrid.IDColumn);
-					if (rowIndex >= 0 && treeGrid.InnerTable.Columns.Exists(CommonProperties.CalendarMail_UID))
+					if (rowIndex >= 0 && treeGrid.InnerTable.Columns[CommonProperties.CalendarMail_UID])
 					{
 						iCalUid = treeGrid.InnerTable.GetValueAsString(rowIndex, CommonProperties.CalendarMail_UID);
 					}

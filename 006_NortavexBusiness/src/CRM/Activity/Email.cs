@@ -293,7 +293,7 @@ namespace Nortavex.Business.CRM.Activity
                 return;
             }
 
-            if (!(Host.GetControl(AddSignatureIconKey) is Picture icon))
+            if (!(Host[AddSignatureIconKey] is Picture icon))
             {
                 return;
             }
@@ -376,7 +376,7 @@ namespace Nortavex.Business.CRM.Activity
                 return;
             }
 
-            if (!(Host.GetControl(SignatureStateIconKey) is Picture icon))
+            if (!(Host[SignatureStateIconKey] is Picture icon))
             {
                 return;
             }
@@ -416,7 +416,7 @@ namespace Nortavex.Business.CRM.Activity
                 return;
             }
 
-            if (!(Host.GetControl(EncryptionIconKey) is Picture icon))
+            if (!(Host[EncryptionIconKey] is Picture icon))
             {
                 return;
             }
@@ -494,7 +494,7 @@ namespace Nortavex.Business.CRM.Activity
         /// </summary>
         private EmailRecipientEmailTagInputController CreateTagInputController(string controlName)
         {
-            if (!(Host.GetControl(controlName) is TagInputControl))
+            if (!(Host[controlName] is TagInputControl))
             {
                 return null;
             }
@@ -537,11 +537,11 @@ namespace Nortavex.Business.CRM.Activity
                 if (FormHost.FocusControl == toInputController?.tagInputControl)
                 {
                     focusControl = ccTagInputControl?.FocusEnabled == false
-                        ? Host.GetControl("InputControlSubject") : ccTagInputControl;
+                        ? Host["InputControlSubject"] : ccTagInputControl;
                 }
                 else if (FormHost.FocusControl == bccInputController?.tagInputControl)
                 {
-                    focusControl = Host.GetControl("InputControlSubject");
+                    focusControl = Host["InputControlSubject"];
                 }
 
                 if (focusControl != null)

@@ -104,7 +104,7 @@ namespace Nortavex.Business.CRM.Activity
 
         private void DeleteCertificates()
         {
-            var ids = ((OblaTec.BW2Browser.Controls.TreeGrid)this.Host.Control("TGCertificates")).GetSelectedIDs();
+            var ids = ((OblaTec.BW2Browser.Controls.TreeGrid)this.Host["TGCertificates"]).GetSelectedIDs();
             // Nothing is deleted when no rows are selected.
             if (!ids.Any()) return;
 

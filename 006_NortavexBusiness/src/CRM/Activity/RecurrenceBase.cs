@@ -144,7 +144,7 @@ namespace Nortavex.Business.CRM.Activity
 		{
 			get
 			{
-				var formHost = Host?.get_Control("formHostRecurrenceControl") as FormHost;
+				var formHost = Host?["formHostRecurrenceControl"] as FormHost;
 				return (RecurrenceControl) formHost?.BusinessItem;
 			}
 		}

@@ -39,7 +39,7 @@ namespace Nortavex.Business.CRM.Documents
             }
 
             var documentService = ContainerFactory.GetItem<IDocumentService>();
-            var documentDataObject = (OblaTec.BW2Browser.Controls.PortalDocumentDataObject)e.get_Argument("PortalDocumentDataObject");
+            var documentDataObject = (OblaTec.BW2Browser.Controls.PortalDocumentDataObject)e["PortalDocumentDataObject"];
 
             if (documentDataObject != null)
             {
@@ -65,7 +65,7 @@ namespace Nortavex.Business.CRM.Documents
             }
             else
             {
-                var fileDataObject = (IDataObject)e.get_Argument("FilePathDataObject");
+                var fileDataObject = (IDataObject)e["FilePathDataObject"];
 
                 if (fileDataObject == null)
                 {
@@ -102,7 +102,7 @@ namespace Nortavex.Business.CRM.Documents
 
                 // Source files are deleted only for a Move and only after every file was attached
                 // or copied; deletion failures are logged, not raised, so the drop still succeeds.
-                if ((DragDropEffects)e.get_Argument("Effect") == DragDropEffects.Move)
+                if ((DragDropEffects)e["Effect"] == DragDropEffects.Move)
                 {
                     // attempting to delete source files
                     foreach (var file in fileList)

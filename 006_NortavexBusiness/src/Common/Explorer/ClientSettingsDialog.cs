@@ -240,15 +240,15 @@ namespace Nortavex.Business.Common.Explorer
             // read-only state is correct when the layout is built.
             if (this.Host != null)
             {
-                var button = this.Host.get_Control(ActivateDefaultSettingsButtonName) as BW2Browser.Controls.Button;
+                var button = this.Host[ActivateDefaultSettingsButtonName] as BW2Browser.Controls.Button;
                 button.CaptionKey = this.isDefaultSettingsEditActivated
                         ? "UserSettings.DeactivateDefaultUserSettings"
                         : "UserSettings.ActivateDefaultUserSettings";
 
-                var saveSettingsButton = this.Host.get_Control(SaveSettingsStorageButtonName) as BW2Browser.Controls.Button;
+                var saveSettingsButton = this.Host[SaveSettingsStorageButtonName] as BW2Browser.Controls.Button;
                 saveSettingsButton.Enabled = !this.isDefaultSettingsEditActivated;
 
-                var resetSettingsButton = this.Host.get_Control(ResetSettingsButtonName) as BW2Browser.Controls.Button;
+                var resetSettingsButton = this.Host[ResetSettingsButtonName] as BW2Browser.Controls.Button;
                 resetSettingsButton.Enabled = !this.isDefaultSettingsEditActivated;
             }
         }

@@ -11,22 +11,22 @@ namespace Nortavex.Business.Common.Explorer
 
         public long ItemId
         {
-            get { return (long)get_Argument("ItemId"); }
-            set { set_Argument("ItemId", value); }
+            get { return (long)this["ItemId"]; }
+            set { this["ItemId"] = value; }
         }
 
         public Hashtable Items
         {
-            get { return (Hashtable)get_Argument("Items"); }
-            set { set_Argument("Items", value); }
+            get { return (Hashtable)this["Items"]; }
+            set { this["Items"] = value; }
         }
 
         public bool SuppessActions
         {
             // A missing or null argument reads as false. The argument key is spelled
             // "SuppressActions", which differs from the property name.
-            get { return (bool?)get_Argument("SuppressActions") == true; }
-            set { set_Argument("SuppressActions", value); }
+            get { return (bool?)this["SuppressActions"] == true; }
+            set { this["SuppressActions"] = value; }
         }
     }
 }

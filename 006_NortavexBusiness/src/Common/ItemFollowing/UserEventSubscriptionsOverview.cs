@@ -76,8 +76,8 @@ namespace Nortavex.Business.Common.ItemFollowing
             base.OnLayoutComplete();
             // A layout without one of these grids leaves the field null. Every method that uses
             // the grids then skips it and treats it as having no selection.
-            CreateSubscriptionsTreeGrid = Host.Control[CreateSubscriptionsTreeGridName] as TreeGrid;
-            AssignmentSubscriptionsTreeGrid = Host.Control[AssignmentSubscriptionsTreeGridName] as TreeGrid;
+            CreateSubscriptionsTreeGrid = Host[CreateSubscriptionsTreeGridName] as TreeGrid;
+            AssignmentSubscriptionsTreeGrid = Host[AssignmentSubscriptionsTreeGridName] as TreeGrid;
 
             InitCreateSubscriptionsTreeGrid();
             InitAssignmentSubscriptionsTreeGrid();

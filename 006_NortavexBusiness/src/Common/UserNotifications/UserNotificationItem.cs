@@ -12,7 +12,7 @@ namespace Nortavex.Business.Common.UserNotifications
 		{
 			base.OnLayout();
 
-			var textHostControl = this.Host.Control(TextHostControlName) as OblaTec.BW2Browser.Controls.AnyWindowsControl;
+			var textHostControl = this.Host[TextHostControlName] as OblaTec.BW2Browser.Controls.AnyWindowsControl;
 
 			// Layouts without the text host control are left unchanged.
 			if (textHostControl == null)

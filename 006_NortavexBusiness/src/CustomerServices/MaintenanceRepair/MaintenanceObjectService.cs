@@ -92,7 +92,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
             {
                 // Returns null when the embedded control is missing or already closed, so callers
                 // must null-check before use.
-                var control = ((this.Host?.get_Control("formHostRecurrenceControl") as FormHost)?.BusinessItem as RecurrenceControl);
+                var control = ((this.Host?["formHostRecurrenceControl"] as FormHost)?.BusinessItem as RecurrenceControl);
                 if (control == null || control.IsClosed)
                 {
                     return null;

@@ -18,10 +18,10 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
         {
             base.OnLayout();
 
-            (Host.get_Control("TGMaintenanceTasks") as TreeGrid).AddNodeOrderActions(new NodeOrderInfo("MaintenanceTask_NodeOrder"));
-            (Host.get_Control("TGMaintenanceTaskItems") as TreeGrid).AddNodeOrderActions(new NodeOrderInfo("MaintenanceTaskItem_NodeOrder"));
+            (Host["TGMaintenanceTasks"] as TreeGrid).AddNodeOrderActions(new NodeOrderInfo("MaintenanceTask_NodeOrder"));
+            (Host["TGMaintenanceTaskItems"] as TreeGrid).AddNodeOrderActions(new NodeOrderInfo("MaintenanceTaskItem_NodeOrder"));
 
-            (Host.get_Control("TGMaintenancePersonnel") as TreeGrid).AddSetDefaultItemAction(new SetDefaultItemInfo("MaintenancePersonnel_IsDefault"));
+            (Host["TGMaintenancePersonnel"] as TreeGrid).AddSetDefaultItemAction(new SetDefaultItemInfo("MaintenancePersonnel_IsDefault"));
         }
     #endregion
     }

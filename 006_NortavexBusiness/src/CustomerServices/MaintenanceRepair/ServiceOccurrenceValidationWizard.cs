@@ -63,7 +63,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
 		{
 			base.OnLayoutComplete();
 
-			treeGridServiceOccurrences = Host.Control(ServiceOccurrencesGridName) as TreeGrid;
+			treeGridServiceOccurrences = Host[ServiceOccurrencesGridName] as TreeGrid;
 
 			// Loading is driven by the grid's refresh event, so the filters and the initial
 			// display both go through the same path.

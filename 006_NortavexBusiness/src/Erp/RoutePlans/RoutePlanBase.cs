@@ -21,7 +21,7 @@ namespace Nortavex.Business.Erp.RoutePlans
             // Node-order actions on the items grid reorder the column named by the subclass.
             base.OnLayout();
 
-            TreeGrid grid = (TreeGrid) Host.get_Control("TGItems");
+            TreeGrid grid = (TreeGrid) Host["TGItems"];
             grid.AddNodeOrderActions(new NodeOrderInfo(this.GetItemodeOrderColumnName()));
         }
 

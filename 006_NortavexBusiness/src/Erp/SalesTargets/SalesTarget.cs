@@ -282,7 +282,7 @@ namespace Nortavex.Business.ERP.SalesTargets
             {
                 // Host can be null before layout, for example when a value is set during creation,
                 // so the refresh is skipped then.
-                Host?.get_Control( Constants.Sales.Controls.SalesTargets.TreeGridBudgetCalculation ).RefreshData();
+                Host?[ Constants.Sales.Controls.SalesTargets.TreeGridBudgetCalculation ].RefreshData();
             }
         }
 
@@ -381,7 +381,7 @@ namespace Nortavex.Business.ERP.SalesTargets
             Properties[Constants.Sales.Fields.SalesTarget.SalesTarget_Name].ReadOnly = isStatusReadonly;
 
             // Budget calculation
-            var treeGrid = (TreeGrid)Host.get_Control( Constants.Sales.Controls.SalesTargets.TreeGridDetails );
+            var treeGrid = (TreeGrid)Host[ Constants.Sales.Controls.SalesTargets.TreeGridDetails ];
             // In-process gives an editable grid with actions disabled. Any other status gives a
             // read-only grid with actions enabled.
             treeGrid.ReadOnly = isStatusReadonly;

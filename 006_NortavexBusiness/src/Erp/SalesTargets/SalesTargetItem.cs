@@ -113,9 +113,9 @@ namespace Nortavex.Business.ERP.SalesTargets
         protected override void OnSyncUIState(BusinessProperty reason)
         {
             base.OnSyncUIState(reason);
-            if (Visible && Host.get_Control("TGItems") != null)
+            if (Visible && Host["TGItems"] != null)
             {
-                ((TreeGrid)(object)Host.get_Control("TGItems")).ReadOnly = ReadOnly;
+                ((TreeGrid)(object)Host["TGItems"]).ReadOnly = ReadOnly;
             }
         }
         private BusinessProperty GetMonthAmountProperty(int monthOfYear)

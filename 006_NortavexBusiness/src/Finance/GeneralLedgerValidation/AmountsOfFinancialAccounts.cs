@@ -42,7 +42,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         protected override void OnLayoutComplete()
         {
             base.OnLayoutComplete();
-            financialAccountTreeGrid = (TreeGrid)Host.GetControl("TGAaccountBalanceAmounts");
+            financialAccountTreeGrid = (TreeGrid)Host["TGAaccountBalanceAmounts"];
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)

@@ -99,7 +99,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                     isError = false;
                 }
 
-                validationData.SetValue(i, validationData.Columns[CalculatedBalanceAmountColumnName].Index, calculatedAmount);
+                validationData.SetValue(i, validationData.Columns.get_Column(CalculatedBalanceAmountColumnName).Index, calculatedAmount);
             }
 
             return isError;

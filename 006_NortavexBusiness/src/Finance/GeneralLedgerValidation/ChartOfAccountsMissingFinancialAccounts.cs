@@ -46,7 +46,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         protected override void OnLayout()
         {
             base.OnLayout();
-            detailTreeGrid = (TreeGrid)Host.GetControl("TGMissingAccountsFromChartOfAccounts");
+            detailTreeGrid = (TreeGrid)Host["TGMissingAccountsFromChartOfAccounts"];
             // The difference compares magnitudes only, so a balance sheet saldo of -500 and an
             // income statement saldo of 300 give 200, whatever the signs.
             Properties["Runtime_SaldoDifference"].Value = Math.Abs(Properties["Runtime_BalanceSheetSaldo"].ValueAsDecimal) - Math.Abs(Properties["Runtime_IncomeStatementSaldo"].ValueAsDecimal);

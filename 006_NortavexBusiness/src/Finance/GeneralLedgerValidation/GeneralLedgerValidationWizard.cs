@@ -58,8 +58,8 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         {
             base.OnLayoutComplete();
 
-            validationStepsTreeGreed = Host.GetControl("TGValidationSteps") as TreeGrid;
-            validationResultTreeGreed = Host.GetControl("TGStepResult") as TreeGrid;
+            validationStepsTreeGreed = Host["TGValidationSteps"] as TreeGrid;
+            validationResultTreeGreed = Host["TGStepResult"] as TreeGrid;
             // The handler is attached before the settings are loaded, so the saved dates that
             // LoadUserSettings sets can trigger a refresh through OnPropertyChanged.
             validationStepsTreeGreed.DataRefreshed += StepsTreeGreed_DataRefreshed;

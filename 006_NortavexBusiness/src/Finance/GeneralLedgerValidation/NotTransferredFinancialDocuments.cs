@@ -43,9 +43,9 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         protected override void OnLayout()
         {
             base.OnLayout();
-            tgDeptorDocument = (TreeGrid)Host.GetControl("TGNotTransferredDebtors");
-            tgCreditorDocument = (TreeGrid)Host.GetControl("TGNotTransferredCreditors");
-            tgExpenseDocument = (TreeGrid)Host.GetControl("TGNotTransferredExpenses");
+            tgDeptorDocument = (TreeGrid)Host["TGNotTransferredDebtors"];
+            tgCreditorDocument = (TreeGrid)Host["TGNotTransferredCreditors"];
+            tgExpenseDocument = (TreeGrid)Host["TGNotTransferredExpenses"];
         }
 
         protected override void OnFillToolBar()

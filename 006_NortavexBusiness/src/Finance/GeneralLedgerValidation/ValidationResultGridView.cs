@@ -17,7 +17,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         protected override void OnLayoutComplete()
         {
             base.OnLayoutComplete();
-            detailTreeGrid = (TreeGrid)Host.GetControl("TGResult");
+            detailTreeGrid = (TreeGrid)Host["TGResult"];
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)

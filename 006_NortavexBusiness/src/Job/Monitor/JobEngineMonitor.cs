@@ -30,7 +30,7 @@ namespace Nortavex.Business.Job.Monitor
 
             // The lookup uses "as", so a missing control or one of another type leaves jobsGrid
             // null and disables refreshing.
-            jobsGrid = Host.Control("TreeGridSearchResult") as TreeGrid;
+            jobsGrid = Host["TreeGridSearchResult"] as TreeGrid;
         }
 
         protected override void OnLayoutComplete()

@@ -175,7 +175,7 @@ WHERE NOT EXISTS (SELECT TOP 1 1 FROM terpCompaniesDocumentsSettings WHERE Compa
 
 			// A company record is written only when a main report is set. A dep-slip or delivery
 			// type without a report is not migrated.
-			if (tb.Columns.Exists(reportColumn) && tb.GetValueAsInt64(i, reportColumn) != 0)
+			if (tb.Columns[reportColumn] && tb.GetValueAsInt64(i, reportColumn) != 0)
 			{
                 OblaTec.BW2Browser.BusinessObjects.BusinessItem item = null;
 
@@ -189,7 +189,7 @@ WHERE NOT EXISTS (SELECT TOP 1 1 FROM terpCompaniesDocumentsSettings WHERE Compa
 
 					var depSlipColumn = $"Company_{reportCode}_DepSlip_Report_ID";
 
-					if (tb.Columns.Exists(depSlipColumn) && tb.GetValueAsInt64(i, depSlipColumn) != 0)
+					if (tb.Columns[depSlipColumn] && tb.GetValueAsInt64(i, depSlipColumn) != 0)
 					{
 						item.Properties["CompanyDocumentSetting_DepSlip_Report_ID"].Value =
 							tb.GetValueAsInt64(i, depSlipColumn);
@@ -281,14 +281,14 @@ WHERE NOT EXISTS (SELECT TOP 1 1 FROM terpAccountsDocumentsSettings WHERE Accoun
 
 			// Unlike companies, an account gets a record if any of report, dep-slip or delivery
 			// type is non-zero, and only those non-zero values are set.
-			if (!tb.Columns.Exists(reportColumn))
+			if (!tb.Columns[reportColumn])
 			{
 				return;
 			}
 
 			var reportId = tb.GetValueAsInt64(i, reportColumn);
 			var depSlipColumn = $"Account_{reportCode}_DepSlip_Report_ID";
-			var depSlipId = tb.Columns.Exists(depSlipColumn) ? tb.GetValueAsInt64(i, depSlipColumn) : 0;
+			var depSlipId = tb.Columns[depSlipColumn] ? tb.GetValueAsInt64(i, depSlipColumn) : 0;
 			var deliveryType = HasDeliveryType(reportCode) ? tb.GetValueAsInt64(i, "Account_InvoiceDeliveryType_Dimension_ID") : 0;
 
 			if (reportId == 0 && depSlipId == 0 && deliveryType == 0)

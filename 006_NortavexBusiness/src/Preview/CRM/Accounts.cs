@@ -38,7 +38,7 @@ namespace Nortavex.Business.Preview.CRM
             {
                 Menus
                     .Add(MenuItemKey, MenuItemCaptionKey, MenuItemPictureId)
-                    .CustomData["RibbonProperties"] = "group=eshop;groupText=eShop";
+                    ["RibbonProperties"] = "group=eshop;groupText=eShop";
             }
 
             Menus.Add(MigrateActionKey, MigrateActionKey, "GenHome");
@@ -66,7 +66,7 @@ namespace Nortavex.Business.Preview.CRM
 
             if (Key == MigrateActionKey)
             {
-                var TG = (TreeGrid)Host.Control("TreeGridSearchResult");
+                var TG = (TreeGrid)Host["TreeGridSearchResult"];
 
                 MigrateHouseNumbersWithProgressItem((cancellationToken, progressChange) => { MigrateHouseNumber(TG.GetSelectedUniqueIds(), cancellationToken, progressChange); });
             }

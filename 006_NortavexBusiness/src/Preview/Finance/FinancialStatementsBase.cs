@@ -42,7 +42,7 @@ namespace Nortavex.Business.Preview.Finance
             // swallowed, and the toolbar button is simply not added.
             try
             {
-                tgSearchResult = Host.Control("TGSearchResult") as TreeGrid;
+                tgSearchResult = Host["TGSearchResult"] as TreeGrid;
                 ToolBar toolBar = tgSearchResult.ToolBar;
                 int cell = toolBar.AddCell();
                 toolBar.Add(importStatement, true, cell);

@@ -94,7 +94,7 @@ namespace Nortavex.Business.Sales.Contracts
 
             // If the layout has no grid with this name, the table is never filled and nothing can
             // be selected.
-            InvoiceTreeGrid = Host.GetControl(TreeGridName) as TreeGrid;
+            InvoiceTreeGrid = Host[TreeGridName] as TreeGrid;
 
             if (InvoiceTreeGrid != null)
             {

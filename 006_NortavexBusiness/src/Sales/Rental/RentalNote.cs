@@ -928,7 +928,7 @@ WHERE Account_ID = {0}",
 
 				foreach(var timePickerName in timePickerNames)
 				{
-					var timePicker = Host.Control(timePickerName) as NeoTimePicker;
+					var timePicker = Host[timePickerName] as NeoTimePicker;
 
 					if(timePicker != null)
 					{

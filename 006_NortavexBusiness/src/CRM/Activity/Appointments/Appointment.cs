@@ -508,7 +508,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
         {
             if (sharedactions.MenuItem.get_KeyExists("propertychange"))
             {
-                sharedactions.MenuItem.set_CustomData("BW2@AddPropertyChangeActions", false);
+                sharedactions.MenuItem["BW2@AddPropertyChangeActions"] = false;
                 var menuItem = sharedactions.MenuItem.get_Item("propertychange");
                 var directionPropertyChangeActions = new[]
                                                      {
@@ -539,7 +539,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             this.appointmentAttendeeAvailabilityService =
                 new AppointmentAttendeeAvailabilityService(Portal);
 
-            if (this.Host.get_Control("ListAvailableTimes") is List list)
+            if (this.Host["ListAvailableTimes"] is List list)
             {
                 this.listAvailableTimes = list;
                 this.listAvailableTimes.RowDoubleClick += OnAvailableTimesDoubleClick;
@@ -671,10 +671,10 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             // entirely; it is shown read-only instead.
             if (string.Equals(e.Name, "CheckContainerVisibility", StringComparison.InvariantCultureIgnoreCase)
                 && string.Equals(e.get_StringArgument("ContainerName"), "ContainerKeyDataInfo", StringComparison.InvariantCultureIgnoreCase)
-                && this.ReadOnly && !this.Portal.User.IsAdmin && ((RoleProtector.ProtectionLevel)e.get_Argument("ProtectionLevel")) != RoleProtector.ProtectionLevel.ReadWrite)
+                && this.ReadOnly && !this.Portal.User.IsAdmin && ((RoleProtector.ProtectionLevel)e["ProtectionLevel"]) != RoleProtector.ProtectionLevel.ReadWrite)
             {
                 // do not allow hiding key data container completely for non-exclusive access 
-                e.set_Argument("ProtectionLevel", RoleProtector.ProtectionLevel.Read);
+                e["ProtectionLevel"] = RoleProtector.ProtectionLevel.Read;
             }
 
             this.appointmentAttendeeInputController?.OnControlEvent(sender, e);
@@ -824,7 +824,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             {
                 foreach (var name in new[] { "InputTimeStart", "InputTimeEnd" })
                 {
-                    var control = this.Host.get_Control(name);
+                    var control = this.Host[name];
                     if (control != null)
                     {
                         control.Enabled = !this.IsAllDay;
@@ -2309,7 +2309,7 @@ JOIN terpActivities ON Recurrence_ID = Activity_Recurrence_ID
                     // Only copy-properties present in the selected columns are taken, since
                     // CreateFromResultSet gets both the joined and the direct select.
                     var properties = RecurrenceService.AppointmentCreateProperties
-                        .Where(x => recurrenceTable.Columns.get_Exists(x.Item1))
+                        .Where(x => recurrenceTable.Columns[x.Item1])
                         .ToDictionary(x => x.Item2, x => recurrenceTable.GetValue(0, x.Item1));
                     return new AppointmentRecurrenceInfo(pattern, properties, null, null);
                 }

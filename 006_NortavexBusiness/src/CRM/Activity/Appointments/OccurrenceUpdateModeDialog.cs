@@ -42,7 +42,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             base.OnLayoutComplete();
             foreach (var pair in buttonModes)
             {
-                var button = Host.Control[pair.Key];
+                var button = Host[pair.Key];
                 // Buttons missing from the layout are skipped.
                 if (button != null)
                 {

@@ -164,7 +164,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 
                 Properties[StartDatePropertyName].ReadOnly = false;
             });
-            recurrenceControl = ((Host.get_Control("formHostRecurrenceControl") as FormHost).BusinessItem as RecurrenceControl);
+            recurrenceControl = ((Host["formHostRecurrenceControl"] as FormHost).BusinessItem as RecurrenceControl);
             InitRecurrenceControl(recurrenceControl);
         }
 

@@ -117,7 +117,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             {
                 // The default property-change actions are switched off so that only show-as
                 // changes are offered on this item's menu.
-                sharedactions.MenuItem.set_CustomData("BW2@AddPropertyChangeActions", false);
+                sharedactions.MenuItem["BW2@AddPropertyChangeActions"] = false;
 
                 MenuItem target = sharedactions.MenuItem["propertychange"];
                 sharedactions.AddPropertyChangeActions(target, ItemID, boi, new PropertyChangeActionInfo[]

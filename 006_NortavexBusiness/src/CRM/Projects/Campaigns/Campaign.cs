@@ -425,7 +425,7 @@ WHERE CampaignTarget_Project_ID = {ID}");
         /// </summary>
         private void AddMenuToTreeGrid(string treeGridName, string menuKey)
         {
-            if (Host.get_Control(treeGridName) is TreeGrid treeGrid && !treeGrid.ToolBar.get_Exists(menuKey))
+            if (Host[treeGridName] is TreeGrid treeGrid && !treeGrid.ToolBar.get_Exists(menuKey))
             {
                 treeGrid.ToolBar.Add(Menus[menuKey], true, treeGrid.ToolBar.AddCell(false));
             }
@@ -643,7 +643,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
             {
                 return;
             }
-            var TGAccounts = (TreeGrid)Host.get_Control("TGAccounts");
+            var TGAccounts = (TreeGrid)Host["TGAccounts"];
             var selectedTargetIds = TGAccounts.GetSelectedIDs();
 
             string action = null;
@@ -784,7 +784,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
 
             if (workflow.Id != 0)
             {
-                var TGAccounts = (TreeGrid)Host.get_Control("TGAccounts");
+                var TGAccounts = (TreeGrid)Host["TGAccounts"];
                 var selectedAccountIds = TGAccounts.GetSelectedIDs();
 
                 foreach (long projectAccountId in selectedAccountIds)

@@ -67,7 +67,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
         {
             base.OnLayoutComplete();
             // The grid is looked up by name after layout, so events before this cannot match it.
-            statusMappingTreeGrid = (TreeGrid)Host.Control["TGStatusMapping"];
+            statusMappingTreeGrid = (TreeGrid)Host["TGStatusMapping"];
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)

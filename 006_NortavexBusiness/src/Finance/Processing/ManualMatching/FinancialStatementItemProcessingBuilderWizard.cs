@@ -116,11 +116,11 @@ namespace  Nortavex.Business.Finance.Processing.ManualMatching
 		protected override void OnLayout()
 		{
 			base.OnLayout();
-			BuildersTreeGrid = Host.GetControl(CreateBuildersTreeGridName) as TreeGrid;
+			BuildersTreeGrid = Host[CreateBuildersTreeGridName] as TreeGrid;
             BuildersTreeGrid.SelectedItemIDChanged += BuilderTreeGrid_SelectedItemIDChanged;
 
-            AllDocumentsTreeGrid = Host.GetControl(AllDocumentsTreeGridName) as TreeGrid;
-            RelatedDocumentsTreeGrid = Host.GetControl(RelatedDocumentsTreeGridName) as TreeGrid;
+            AllDocumentsTreeGrid = Host[AllDocumentsTreeGridName] as TreeGrid;
+            RelatedDocumentsTreeGrid = Host[RelatedDocumentsTreeGridName] as TreeGrid;
 
             BuilderModels.Modified += BuilderModels_Modified;
 			ConfigureTreeGridToolbars();

@@ -90,7 +90,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 
 			// The cleared flag is written only when the target table has that column, because the
 			// two grids may define different columns.
-			if (documentTable.Columns.get_Exists(DocumentIsClearedColumnName))
+			if (documentTable.Columns[DocumentIsClearedColumnName])
 			{
 				documentTable.SetValue(newIndex, DocumentIsClearedColumnName, document.IsCleared);
 			}
@@ -126,8 +126,8 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 		{
 			base.OnLayout();
 
-			allDocumentsTreeGrid = Host.get_Control(AllDocumentsTreeGridName) as TreeGrid;
-			relatedDocumentsTreeGrid = Host.get_Control(RelatedDocumentsTreeGridName) as TreeGrid;
+			allDocumentsTreeGrid = Host[AllDocumentsTreeGridName] as TreeGrid;
+			relatedDocumentsTreeGrid = Host[RelatedDocumentsTreeGridName] as TreeGrid;
 
 			if (relatedDocumentsTreeGrid != null)
 			{
@@ -193,7 +193,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 			menuItem.ClearCustomData();
 			// The model is stored on the shared menu item, and OnMenuItemClickInternal reads it
 			// back under the same key.
-			menuItem.set_CustomData(ExecuteSelectedDocumentBuilderMenuKey, builderModel);
+			menuItem[ExecuteSelectedDocumentBuilderMenuKey] = builderModel;
 			menuBar.Add(menuItem);
 
 			return true;
@@ -226,7 +226,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 				builderMenuItem.PictureID = builderMenu.PictureKey;
 
 				builderMenuItem.ClearCustomData();
-				builderMenuItem.set_CustomData(RelatedDocumentsTreeGridContextActionName, model);
+				builderMenuItem[RelatedDocumentsTreeGridContextActionName] = model;
 				menuBar.Add(builderMenuItem);
 			}
 		}
@@ -496,11 +496,11 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 			BuilderModel selectedModel = null;
 			if (sender.Key == ExecuteSelectedDocumentBuilderMenuKey)
 			{
-				selectedModel = sender.get_CustomData(ExecuteSelectedDocumentBuilderMenuKey) as BuilderModel;
+				selectedModel = sender[ExecuteSelectedDocumentBuilderMenuKey] as BuilderModel;
 			}
-			else if (sender.get_CustomData(RelatedDocumentsTreeGridContextActionName) != null)
+			else if (sender[RelatedDocumentsTreeGridContextActionName] != null)
 			{
-				selectedModel = sender.get_CustomData(RelatedDocumentsTreeGridContextActionName) as BuilderModel;
+				selectedModel = sender[RelatedDocumentsTreeGridContextActionName] as BuilderModel;
 			}
 			else
 			{
