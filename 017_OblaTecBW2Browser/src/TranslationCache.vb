@@ -520,7 +520,7 @@ Public Class TranslationCache
         Return ""
     End Function
 
-    Public Function GetFieldCaption(ByVal Key As String, ByVal Language As String, ByVal BusinessSolutionGUID As String) As String
+    Public Function GetFieldCaption(ByVal Key As String, ByVal Language As String, Optional ByVal BusinessSolutionGUID As String = "") As String
         If Key = "" Then Return ""
         Key = Key.ToLower(CultureInfo.InvariantCulture)
         ' The key and suffix tables only tell which translation matches. For another language,

@@ -5,6 +5,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Global;
+using Application = OblaTec.BW2Browser.Application;
 using Nortavex.BW2Client.Extensions;
 using Timer = System.Threading.Timer;
 using System.Diagnostics;

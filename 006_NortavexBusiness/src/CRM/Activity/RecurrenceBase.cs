@@ -12,6 +12,7 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.JobEngine;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
+using Application = OblaTec.BW2Browser.Application;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Common;
 

@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Global;
+using Application = OblaTec.BW2Browser.Application;
 using static Nortavex.Business.Constants;
 using Nortavex.Business.Service;
 

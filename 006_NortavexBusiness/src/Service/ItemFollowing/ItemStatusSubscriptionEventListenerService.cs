@@ -8,6 +8,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 
 using OblaTec.BW2Global;
+using Application = OblaTec.BW2Browser.Application;
 
 using Nortavex;
 using Nortavex.Business.Common.ItemFollowing;

@@ -6,6 +6,7 @@ using System.Linq;
 
 using OblaTec.BW2Browser;
 using OblaTec.BW2Global;
+using Application = OblaTec.BW2Browser.Application;
 
 using Nortavex;
 using Nortavex.Business.Common.ItemFollowing;

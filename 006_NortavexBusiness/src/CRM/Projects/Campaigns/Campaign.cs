@@ -10,6 +10,7 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Global;
+using Application = OblaTec.BW2Browser.Application;
 using static Nortavex.Business.Constants;
 using Nortavex.Controls;
 using Nortavex.Controls.Dashboard;
