@@ -71,14 +71,14 @@ namespace Nortavex.Business.EmailAccount
                 long valueAsInt = t.GetValueAsInt64(num);
                 long valueAsInt2 = t.GetValueAsInt64(num, 1);
                 var businessObjectInfo = bi.Portal.ConfigurationInfo.BusinessObjectInfos[valueAsInt2];
-                if (businessObjectInfo.IsInGroup(bi.Properties["Activity_Account_ID"].BrowseGUID))
+                if (businessObjectInfo[bi.Properties["Activity_Account_ID"].BrowseGUID])
                 {
                     if (bi.Properties["Activity_Account_ID"].ValueAsInt64 == 0L)
                     {
                         bi.Properties["Activity_Account_ID"].Value = valueAsInt;
                     }
                 }
-                else if (businessObjectInfo.IsInGroup(bi.Properties["Activity_AccountContact_ID"].BrowseGUID))
+                else if (businessObjectInfo[bi.Properties["Activity_AccountContact_ID"].BrowseGUID])
                 {
                     if (bi.Properties["Activity_AccountContact_ID"].ValueAsInt64 == 0L)
                     {
@@ -107,7 +107,7 @@ namespace Nortavex.Business.EmailAccount
                     }
                 }
                 else if (
-                    businessObjectInfo.IsInGroup(bi.Properties["Activity_AssignedFrom_Personnel_ID"].BrowseGUID) &&
+                    businessObjectInfo[bi.Properties["Activity_AssignedFrom_Personnel_ID"].BrowseGUID] &&
                     bi.Properties["Activity_Personnel_ID"].ValueAsInt64 == 0L &&
                     bi.Properties["Activity_AssignedTo_Personnel_ID"].ValueAsInt64 != valueAsInt)
                 {

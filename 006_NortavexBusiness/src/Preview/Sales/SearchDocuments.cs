@@ -75,7 +75,7 @@ namespace Nortavex.Business.Preview.Sales
                message.SetDecimal("totalAmountDifference", e.TotalAmountDifference);
                var result = interactive.Ask(new AskInformationInfo<YesNoCancelResult>
                {
-                  Message = message.Translate()
+                  Message = LocalizableMessageTranslator.Translate(message)
                });
 
                // Cancel leaves the flag false, so the next difference asks again. No aborts the
@@ -97,7 +97,7 @@ namespace Nortavex.Business.Preview.Sales
             message.SetString("message", e.Message);
             if (interactive.Ask(new AskInformationInfo<YesNoResult>
             {
-               Message = message.Translate()
+               Message = LocalizableMessageTranslator.Translate(message)
             }) == YesNoResult.Yes)
             {
                // Only Yes skips the order. On No, Skip stays false and the import service decides

@@ -189,7 +189,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 			}
 
 			var menuItem = Menus[ExecuteSelectedDocumentBuilderMenuKey];
-			menuItem.CurrentCaption = builderModel.Caption.Translate();
+			menuItem.CurrentCaption = LocalizableMessageTranslator.Translate(builderModel.Caption);
 			menuItem.ClearCustomData();
 			// The model is stored on the shared menu item, and OnMenuItemClickInternal reads it
 			// back under the same key.
@@ -545,9 +545,9 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 		private void ExecuteBuilder(BuilderModel selectedModel)
 		{
 			var confirmation = new LocalizableMessage("FinancialMatchingWizard.ExecuteBuilderConfirmation",	"Confirm the following selection action: [{action}]");
-			confirmation.SetString("action", selectedModel.Caption.Translate());
+			confirmation.SetString("action", LocalizableMessageTranslator.Translate(selectedModel.Caption));
 
-			if (Ask<IInteractive>(YesNoResult.Yes, confirmation.Translate()) != YesNoResult.Yes)
+			if (Ask<IInteractive>(YesNoResult.Yes, LocalizableMessageTranslator.Translate(confirmation)) != YesNoResult.Yes)
 			{
 				return;
 			}

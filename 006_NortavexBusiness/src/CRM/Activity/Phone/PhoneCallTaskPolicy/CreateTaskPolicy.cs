@@ -59,7 +59,7 @@ namespace Nortavex.Business.CRM.Activity.Phone.PhoneCallTaskPolicy
 				var subject = new LocalizableMessage(MissedCallSubjectTemplate, "Missed call from [{callingNumber}] on [{date:g}]");
 				subject.SetString("callingNumber", phoneCallEvent.CallerNumber);
 				subject.SetDateTime("date", phoneCallEvent.Date);
-				telephoneCall.Properties["Activity_Subject"].Value = subject.Translate();
+				telephoneCall.Properties["Activity_Subject"].Value = LocalizableMessageTranslator.Translate(subject);
 
 				// Uses the start date if one is set, otherwise the current time, and sets the
 				// reminder one minute earlier; for example, 10:00 gives 09:59.
