@@ -1,5 +1,6 @@
 using System;
 using OblaTec.BW2Browser;
+using Nortavex.Utils;
 
 namespace Nortavex.Business.ERP.SalesTargets.Aggregation
 {

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using Nortavex.Utils;
 
 namespace Nortavex.Business.ERP.SalesTargets.Aggregation
 {
