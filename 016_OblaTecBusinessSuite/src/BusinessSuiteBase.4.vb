@@ -114,7 +114,7 @@ Partial Public Class BusinessSuiteBase
             If e.Name = "MenuItemsRefreshed" Then
                 ' In link mode the delete button removes a relation, so its tooltip and picture
                 ' are swapped accordingly.
-                If Me.GetDocumentAttachMode = DocumentAttachMode.LinkDocument AndAlso sender.IsGridShowingDocumentsLinks Then
+                If Me.GetDocumentAttachMode = DocumentAttachMode.CreateDocumentLinkOnly AndAlso sender.IsGridShowingDocumentsLinks Then
                     Try
                         If sender.ToolBar.Exists("DeleteItem") Then
                             sender.ToolBar.Item("DeleteItem").SetToolTipTextKey("DeleteRelation")
@@ -425,7 +425,7 @@ Partial Public Class BusinessSuiteBase
                 End If
                 ' An unsaved browse-type item is saved first so new documents have an owner ID. A
                 ' failed save aborts the new item.
-                If Me.ID = 0 AndAlso Me.BusinessObject.Type = BusinessObjectInfo.ObjectType.Browse Then
+                If Me.ID = 0 AndAlso Me.BusinessObject.Type = BusinessObjectInfo.ObjectType.Databound Then
                     Try
                         Me.Save()
                     Catch ex As BW2DataException

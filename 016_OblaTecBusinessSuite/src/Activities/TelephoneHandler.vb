@@ -86,11 +86,11 @@ Namespace Activities
 
             ' Any other setting value leaves the provider None. CallTo also needs a registered
             ' callto handler, and TAPI needs an opened line.
-            If Common.Registry.TelephoneHandler.ValueId = Common.Dimensions.TelephoneHandlerCallTo.Id Then
+            If Nortavex.Business.Constants.Common.Registry.TelephoneHandler.ValueId = Nortavex.Business.Constants.Common.Dimensions.TelephoneHandlerCallTo.Id Then
                 If HasCallToRegistered Then
                     m_Provider = PhoneProvider.CallTo
                 End If
-            ElseIf Common.Registry.TelephoneHandler.ValueId = Common.Dimensions.TelephoneHandlerTapi.Id Then
+            ElseIf Nortavex.Business.Constants.Common.Registry.TelephoneHandler.ValueId = Nortavex.Business.Constants.Common.Dimensions.TelephoneHandlerTapi.Id Then
                 Try
                     OpenTapiLine()
                     If myLine IsNot Nothing Then
@@ -113,7 +113,7 @@ Namespace Activities
             End If
             ts.Verbose0(String.Format("Found {0} TAPI lines", myTAPI.Lines.Count()))
 
-            Dim preferredAddress As String = m_App.Portal.User.GetPlattformSetting("Computer_TelephoneAddresses", Infos.User.PlattformSettingLevel.UserSite)
+            Dim preferredAddress As String = m_App.Portal.User.GetPlattformSetting("Computer_TelephoneAddresses", Infos.User.PlattformSettingLevel.PortalComputer)
             ' Without a saved address no line is opened, and Register logs the line as missing.
             If String.IsNullOrEmpty(preferredAddress) Then
                 ts.Information0("No telephone address is registered in user settings")
@@ -271,7 +271,7 @@ Namespace Activities
         ''' Only voice-capable lines are listed, the same filter OpenTapiLine applies. The list is
         ''' empty when TAPI was not initialized and is sorted with the default string comparer.
         ''' </summary>
-        Public Function GetAddresses() As IReadOnlyList(Of String) Implements ITelephoneHandler.GetAddresses
+        Public Function GetAddresses() As IReadOnlyList(Of String)
             Dim theAddresses As New List(Of String)
             If MyTAPI IsNot Nothing Then
                 For Each aLine As TapiLine In MyTAPI.Lines
@@ -312,11 +312,11 @@ Namespace Activities
         Private Sub MyLine_NewCall(ByVal sender As Object, ByVal e As JulMar.Atapi.NewCallEventArgs) Handles myLine.NewCall
             ts.Verbose0(String.Format("An incoming call triggered an event. State: {0}, Origin: {1}", e.Call.CallState, e.Call.CallOrigin))
             ' Only offering or accepted calls raise a popup; other states are ignored here.
-            If e.Call.CallState = CallState.Offering OrElse e.Call.CallState = CallState.Accepted Then
+            If e.Call.CallState = JulMar.Atapi.CallState.Offering OrElse e.Call.CallState = JulMar.Atapi.CallState.Accepted Then
                 ' CallOrigin is a flag set, so the internal bit is tested. Internal calls notify
                 ' only when ReceiveInternalPhoneCalls is on.
                 If (e.Call.CallOrigin And CallOrigins.Internal) = 0 OrElse Nortavex.Business.Constants.Activities.Registry.ReceiveInternalPhoneCalls.Value Then
-                    callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Ringing, e.Call.Id, e.Call.CallerId, e.Call.CalledId))
+                    callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Received, e.Call.Id, e.Call.CallerId, e.Call.CalledId))
                     m_App.Invoke(Sub() CallNotificationHandler(e.Call), Nothing)
                 End If
             End If
@@ -330,7 +330,7 @@ Namespace Activities
                                  ' Caller info is left Nothing here; the match relies on the call
                                  ' Id alone.
                                  alert.Close(New PopupNotificationData(e.Call, Nothing))
-                                 callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Answered, e.Call.Id, e.Call.CallerId, e.Call.CalledId))
+                                 callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Taken, e.Call.Id, e.Call.CallerId, e.Call.CalledId))
                              End Sub, Nothing)
             ElseIf e.CallState = CallState.Disconnected Then
                 m_App.Invoke(Sub()
@@ -339,7 +339,7 @@ Namespace Activities
                                  ' popup.
                                  Dim aNotif As PopupNotificationData = TryCast(alert.Close(New PopupNotificationData(e.Call, Nothing)), PopupNotificationData)
                                  If aNotif IsNot Nothing Then
-                                     callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Hangup, aNotif.IncomingCall.Id, aNotif.IncomingCall.CallerId, aNotif.IncomingCall.CalledId))
+                                     callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Disconnected, aNotif.IncomingCall.Id, aNotif.IncomingCall.CallerId, aNotif.IncomingCall.CalledId))
                                  End If
                              End Sub, Nothing)
             End If
@@ -440,7 +440,7 @@ Namespace Activities
             Try
                 Dim notif As PopupNotificationData = CType(notificationData, PopupNotificationData)
                 Dim call_ As TapiCall = notif.IncomingCall
-                callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Answered, call_.Id, notif.callingNumber, notif.calledNumber))
+                callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Taken, call_.Id, notif.callingNumber, notif.calledNumber))
                 Dim incCall = CreatePhoneCallObject(notif)
                 Dim myCallHandler = New TapiPhoneHandler(call_)
                 CType(incCall, ITelephoneHandlerConsumer).AssignCallHandler(myCallHandler)
@@ -476,7 +476,7 @@ Namespace Activities
         ''' </summary>
         Private Sub TimeOutExpired(ByVal notificationData As Object)
             Dim notif As PopupNotificationData = CType(notificationData, PopupNotificationData)
-            callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Timeout, notif.IncomingCall.Id, notif.IncomingCall.CallerId, notif.IncomingCall.CalledId))
+            callEventsRepository.AddEvent(New PhoneCallEvent(PhoneCallEventType.Missed, notif.IncomingCall.Id, notif.IncomingCall.CallerId, notif.IncomingCall.CalledId))
             notif.IncomingCall.Dispose()
         End Sub
 

@@ -49,7 +49,7 @@ Namespace Administration
 
       Dim s As Serie = sc.CreateSeries(
         "User Sessions",
-        ChartType.PlotLine,
+        ChartType.Line,
         "")
       Dim sSQL As String
 
@@ -63,9 +63,9 @@ Namespace Administration
       sSQL = sSQL & " GROUP BY cast(convert(nchar, ServerStatistic_Date,112) AS DATETIME)"
 
       s.SQLSelect = sSQL
-      s.ColorPallette = Colors.Type.FullSpectrumBright
+      s.ColorPallette = ChartRender.Colors.Type.Fat
       ' The day is labelled as day.month and sorted ascending by the real date value.
-      s.AddColumnCategoryAxis("Date", "Date", "", "", "dd.MM", SortType.Ascending)
+      s.AddColumnCategoryAxis("Date", "Date", "", "", "dd.MM", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
       End If
     End Sub
@@ -96,11 +96,11 @@ Namespace Administration
       sSQL = sSQL & " CASE WHEN Serverstatistic_Countertype = 2 THEN " & CDBStr(SendenType) & " ELSE " & CDBStr(ReceivedType) & " END "
 
       s.SQLSelect = sSQL
-      s.ColorPallette = Colors.Type.FullSpectrumBright
-      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Ascending)
+      s.ColorPallette = ChartRender.Colors.Type.Fat
+      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Acsending)
       ' The value axis splits the data into one area per caption, so sent and received show as
       ' separate series.
-      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Ascending)
+      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
       End If
     End Sub
@@ -131,9 +131,9 @@ Namespace Administration
       ' This CASE must match the one in the SELECT character for character.
       sSQL = sSQL & " CASE WHEN Serverstatistic_Countertype = 4 THEN " & CDBStr(SessionType) & " ELSE " & CDBStr(RequestType) & " END  "
       s.SQLSelect = sSQL
-      s.ColorPallette = Colors.Type.FullSpectrumBright
-      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Ascending)
-      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Ascending)
+      s.ColorPallette = ChartRender.Colors.Type.Fat
+      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Acsending)
+      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
       End If
     End Sub
@@ -159,9 +159,9 @@ Namespace Administration
       sSQL = sSQL & " GROUP BY CONVERT(nchar(10), ServerStatistic_Date,120), " & vbCrLf
       sSQL = sSQL & " CASE WHEN Serverstatistic_Countertype = 4 THEN " & CDBStr(SessionType) & " ELSE " & CDBStr(RequestType) & " END  "
       s.SQLSelect = sSQL
-      s.ColorPallette = Colors.Type.FullSpectrumBright
-      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Ascending)
-      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Ascending)
+      s.ColorPallette = ChartRender.Colors.Type.Fat
+      s.AddColumnCategoryAxis("Date", "Date", "", "", "", SortType.Acsending)
+      s.AddColumnValueAxis("Serverstatistic_Countertype", "Serverstatistic_Countertype", "", "", "", SortType.Acsending)
       s.AddColumnData("Value", "Value", "#,##0.##")
       End If
     End Sub

@@ -181,7 +181,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Function
 
 	<CallableAction(CallableActionMode.OpenForWrite)>
-	Public Overridable Sub SaveCopyAs()
+	Public Overridable Sub SaveCopyAs() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SaveCopyAs
 		Dim fullfilename As String = ""
 
 		Try
@@ -215,7 +215,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' Checkout document and change state
 	''' </summary>
 	<CallableAction(CallableActionMode.OpenForWrite)>
-	Public Overridable Sub CheckOut()
+	Public Overridable Sub CheckOut() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.CheckOut
 		Try
 			Me.CheckAccess(Me.DisplayFilename)
 		Catch ex As Exception When Me.Application.Interactive AndAlso (Me.Silent = False) AndAlso (Me.SuppressSubRequests = False)
@@ -309,7 +309,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' perform the actual user choice, and can also be used if no user choice is requested
 	''' </summary>
 	<CallableAction(CallableActionMode.OpenForWrite)>
-	Public Overridable Sub EditDocument()
+	Public Overridable Sub EditDocument() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.EditDocument
 		If (IsSerialLetter() AndAlso IsSerialLetterDocumentOpened()) Then
 			Me.MsgBox("PromptOnlyOpenSingleSerialLetter", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 			Exit Sub
@@ -370,7 +370,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Sub
 
 	<CallableAction(CallableActionMode.OpenReadOnly)>
-	Public Overridable Sub PrintDocument()
+	Public Overridable Sub PrintDocument() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.PrintDocument
 		WriteDocumentProtocol(DocumentActionType.Print)
 
 		OpenDocument(Me.GetDocumentCopy(), "print")
@@ -392,7 +392,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				para("UserID") = Portal.User.ID
 				para("Action") = "restore"
 
-				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", Guid.NewGuid.ToString(), para, 0L, "")
+				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", System.Guid.NewGuid.ToString(), para, 0L, "")
 				dbs.Execute()
 			End Using
 		End If
@@ -425,7 +425,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				para("UserID") = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID
 				para("Action") = "archive"
 
-				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", Guid.NewGuid.ToString(), para, 0L, "")
+				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs, "ArchiveDocuments", System.Guid.NewGuid.ToString(), para, 0L, "")
 				dbs.Execute()
 			End Using
 			loopCount += modCount
@@ -435,7 +435,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	''' Checkin document and release the lock
 	''' </summary>
 	<CallableAction(CallableActionMode.OpenForWrite)>
-	Public Overridable Sub CheckIn()
+	Public Overridable Sub CheckIn() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.CheckIn
 		' Check-in needs the lock by this user on this machine, plus the checked-out file on disk.
 		If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 			If Not File.Exists(GetLocalCheckoutFileName()) Then
@@ -465,7 +465,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Sub
 
 	<CallableAction(CallableActionMode.OpenForWrite)>
-	Public Overridable Sub UndoCheckOut()
+	Public Overridable Sub UndoCheckOut() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.UndoCheckOut
 		If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID AndAlso String.Equals(Properties("Document_Lock_Computer").ValueAsString, System.Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)) Then
 		Else
 			If (CLng(Properties("Document_Lock_User_ID").Value) = Portal.User.ID) Then
@@ -519,7 +519,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Sub
 
 	<CallableAction(CallableActionMode.OpenForWrite)>
-	Public Overridable Sub CheckInAndContinue()
+	Public Overridable Sub CheckInAndContinue() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.CheckInAndContinue
 		Try
 			PutFile(False)
 		Catch ex As OblaTec.BW2Browser.BusinessObjects.BW2CancelledException
@@ -529,7 +529,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	<CallableAction(CallableActionMode.OpenForWrite)>
 	Public Overridable Sub CopyDocument()
-		WriteDocumentProtocol(DocumentActionType.Duplicate)
+		WriteDocumentProtocol(DocumentActionType.Copy)
 		Dim docItemId = documentService.Value.CopyDocument(Me)
 		Me.OpenItem(docItemId.Guid, BusinessItem.OpenStyle.Normal).Show()
 	End Sub
@@ -551,7 +551,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				dbs.AddCommitAllTransactionsOnExecute()
 				For Each documentId In aci.RelatedItemIDRange
 					Using doc As FileDocument = CType(OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(documentId, BusinessItem.OpenStyle.Normal, Nothing), FileDocument)
-						Dim protocolitem = New DocumentProtocol With {.DocumentId = doc.ID, .DocumentActionType = DocumentActionType.SendToEmail, .UserId = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, .IsAccountingSourceDocument = doc.IsAccountingSourceDocument, .IsAttachment = doc.IsAttachment}
+						Dim protocolitem = New DocumentProtocol With {.DocumentId = doc.ID, .DocumentActionType = DocumentActionType.SendByEmail, .UserId = OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, .IsAccountingSourceDocument = doc.IsAccountingSourceDocument, .IsAttachment = doc.IsAttachment}
 						' The protocol entry is not written through dbs.
 						protocolLogService.SaveLog(protocolitem)
 						Dim filePathCopy As String = doc.GetFileCopy()
@@ -586,7 +586,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Try
 			' Images are fitted into 150x100 in their own format. A resize failure is logged and
 			' leaves the old thumbnail in place.
-			Dim imageData = Nortavex.ContainerFactory.GetItem(Of IPictureResizingService)(Nothing).Resize(b, 150, 100, PictureResizingMode.Fit, ImageFormatMode.LeaveTypeEqual)
+			Dim imageData = Nortavex.ContainerFactory.GetItem(Of IPictureResizingService)(Nothing).Resize(b, 150, 100, PictureResizingMode.ResizeToTarget, ImageFormatMode.KeepOriginalImageFormat)
 
 			If (Not imageData Is Nothing) Then
 				Properties("Document_ThumbnailData").Value = imageData
@@ -828,9 +828,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	Protected Overrides Sub OnPropertyValidate(sender As OblaTec.BW2Browser.BusinessObjects.BusinessProperty, ByRef NewValue As Object, ByRef cancel As Boolean)
 		If (sender.Name = "Document_Name" OrElse sender.Name = "Document_Type") Then
-			NewValue = StringFunctions.CleanFilename(CStr(NewValue))
+			NewValue = Common.StringFunctions.CleanFilename(CStr(NewValue))
 		ElseIf (sender.Name = "Document_Type") Then
-			NewValue = StringFunctions.CleanFilename(CStr(NewValue))
+			NewValue = Common.StringFunctions.CleanFilename(CStr(NewValue))
 
 		End If
 		MyBase.OnPropertyValidate(sender, NewValue, cancel)
@@ -901,7 +901,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			' hash row is updated using the resolved ID of the new document, and the temp file is
 			' removed whatever happens.
 			If m_filenameToAdd <> "" Then
-				Dim nguid As String = Guid.NewGuid.ToString()
+				Dim nguid As String = System.Guid.NewGuid.ToString()
 				Dim sourceFilename As String = m_filenameToAdd
 				Dim nguidFilename As String = GetLocalTempFileName(nguid)
 
@@ -1046,7 +1046,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	Public Shared Sub OnDeleteItem(ItemID As Long, BOI As OblaTec.BW2Browser.Infos.BusinessObjectInfo, DeleteInfo As OblaTec.BW2Browser.DeleteInfo)
 		DeleteInfo.AdditionalDBScript.AddSelect("HCE", "SELECT Document_Item_ID FROM terpDocuments WHERE Document_ID=" & ItemID & " AND Document_ProjectAccount_ID IS NOT NULL")
-		DeleteInfo.AdditionalDBScript.AddIf(DBCondition.XIsTrue, "HCE")
+		DeleteInfo.AdditionalDBScript.AddIf(DBCondition.NonEmpty, "HCE")
 
 		BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, ServerEventEnum.DeleteEvent, "[{ResultSet.HCE.Document_Item_ID}]", "", Long.MaxValue, Long.MaxValue, "", "")
 		DeleteInfo.AdditionalDBScript.AddEndIf()
@@ -1097,7 +1097,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				parameters("ItemGuid") = DeleteInfo.Portal.GetItemGUIDbyID(ItemID)
 				parameters("Action") = "delete"
 
-				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(DeleteInfo.AdditionalDBScript, "ArchiveDocuments", Guid.NewGuid.ToString(), parameters, 0L, "")
+				OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(DeleteInfo.AdditionalDBScript, "ArchiveDocuments", System.Guid.NewGuid.ToString(), parameters, 0L, "")
 			End If
 			' The stored file is removed only after the database delete has been performed. The
 			' handler removes itself so it runs exactly once.
@@ -1272,10 +1272,10 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	End Function
 
-	Public Sub SetAttachedToID(id As Long)
+	Public Sub SetAttachedToID(id As Long) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SetAttachedToID
 		Me.Properties("Document_AttachmentOf_Item_ID").Value = id
 	End Sub
-	Public Sub SetAttachedToID(id As ResolveID)
+	Public Sub SetAttachedToID(id As ResolveID) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SetAttachedToID
 		Me.Properties("Document_AttachmentOf_Item_ID").Value = id
 	End Sub
 
@@ -1298,7 +1298,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Get
 	End Property
 
-	Public ReadOnly Property IsLinkedDocument As Boolean
+	Public ReadOnly Property IsLinkedDocument As Boolean Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.IsLinkedDocument
 		Get
 			Return Not Me.IsAttachment
 		End Get
@@ -1343,14 +1343,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	End Property
 	Public Overridable ReadOnly Property DisplayFilename As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.DisplayFilename
 		Get
-			Return If(StringFunctions.CleanFilename(Me.Name & Me.Extension), "")
+			Return If(Common.StringFunctions.CleanFilename(Me.Name & Me.Extension), "")
 		End Get
 	End Property
 	Public Overridable Function GetBytes() As Byte() Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetBytes
 		Return FileManager.GetFileBytes(Me.GetDocumentCopy())
 	End Function
 
-	Public Function GetDocumentCopy() As String
+	Public Function GetDocumentCopy() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetDocumentCopy
 		' Return a filename to a file where a copy of the document is stored
 
 		Dim filename As String
@@ -1454,7 +1454,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Application.ProgressBarProvider.ProgressBarPercent = 80
 		End If
 
-		Dim nguid As String = Guid.NewGuid.ToString
+		Dim nguid As String = System.Guid.NewGuid.ToString
 
 		sourceFilename = filename
 		nguidFilename = GetLocalTempFileName(nguid)
@@ -1560,8 +1560,8 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	Public Overridable Sub OpenDocument(filename As String, Optional verb As String = "open") Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.OpenDocument
-		If verb = "open" Then WriteDocumentProtocol(DocumentActionType.Open)
+	Public Overridable Sub OpenDocument(filename As String, Optional verb As String = "open")
+		If verb = "open" Then WriteDocumentProtocol(DocumentActionType.Read)
 		Dim fileInfo As FileInfo = New FileInfo(filename)
 		' A serial letter whose docinfo file exists next to the document is opened through Word
 		' automation instead of the shell.
@@ -1657,13 +1657,13 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 	End Function
 
-	Public Overridable Function GetLocalCheckoutFileName() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalCheckoutFileName
+	Public Overridable Function GetLocalCheckoutFileName() As String
 		Return Me.GetLocalCheckoutPath() & Me.DisplayFilename
 	End Function
-	Public Overridable Function GetLocalCheckoutPath() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalCheckoutPath
+	Public Overridable Function GetLocalCheckoutPath() As String
 		Return GetDocumentBasePath() & "CheckedOut\" & Me.Document_GUID & "\"
 	End Function
-	Public Overridable Function GetLocalCopyPath() As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalCopyPath
+	Public Overridable Function GetLocalCopyPath() As String
 		Dim Path As String = GetDocumentBasePath() & "Copy\" & Me.Document_GUID & "\"
 		Dim f As String = If(Me.DisplayFilename, "")
 
@@ -1704,7 +1704,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End If
 	End Function
 
-	Public Overridable Function GetLocalTempFileName(AdditionalGuid As String) As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetLocalTempFileName
+	Public Overridable Function GetLocalTempFileName(AdditionalGuid As String) As String
 		Dim Path As String
 		Path = GetDocumentBasePath() & "Copy\" & Me.Document_GUID & "_" & AdditionalGuid & "_"
 		Dim fn As String = Me.DisplayFilename
@@ -1738,7 +1738,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Get
 	End Property
 
-	Public Overridable Sub PutFile(Optional release As Boolean = False) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.PutFile
+	Public Overridable Sub PutFile(Optional release As Boolean = False)
 		' Only the user holding the lock may upload. The machine is not checked here.
 		If (CLng(Properties("Document_Lock_User_ID").Value) <> Portal.User.ID) Then
 			Throw New BW2Exception("DocumentNotCheckedOut")
@@ -1747,7 +1747,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Dim nguidFilename As String
 		Dim filename As String
 
-		Dim nguid As String = Guid.NewGuid.ToString
+		Dim nguid As String = System.Guid.NewGuid.ToString
 		filename = Me.GetLocalCheckoutFileName()
 		nguidFilename = Me.GetLocalTempFileName(nguid)
 
@@ -1862,7 +1862,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End Try
 	End Sub
 
-	Public Overridable Sub GetFile(localpath As String) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetFile
+	Public Overridable Sub GetFile(localpath As String)
 		Dim guidfilename As String
 
 		Try
@@ -1912,7 +1912,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		Dim nguidFilename As String
 		Dim sourceFilename As String
 
-		nguid = Guid.NewGuid.ToString
+		nguid = System.Guid.NewGuid.ToString
 		sourceFilename = filename
 		nguidFilename = Me.GetLocalTempFileName(nguid)
 
@@ -1997,7 +1997,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 #End Region
 
 	<CallableAction(CallableActionMode.OpenReadOnly)>
-	Public Overridable Function GetDocumentVersionCopy(version As DocumentVersion) As String Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.GetDocumentVersionCopy
+	Public Overridable Function GetDocumentVersionCopy(version As DocumentVersion) As String
 		Dim path As String = version.Path
 
 		Dim copyFilename = Me.GetDocumentBasePath() & "Copy\" & Me.Document_GUID & "_" & version.GUID & "\" & version.DisplayFilename
@@ -2634,14 +2634,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 					If String.Compare(fi.Extension, ".dot", True) <> 0 Then
 						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(BItem.Portal, FileCopyPath)
 					Else
-						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 
 				Else
 					If String.Compare(fi.Extension, ".dot", True) <> 0 Then
 						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FileCopyPath)
 					Else
-						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 				End If
 				If (ProgressBItem IsNot Nothing AndAlso ProgressBItem.ProgressBarVisible) Then
@@ -2694,14 +2694,14 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 					If String.Compare(fi.Extension, ".xlt", True) <> 0 Then
 						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Workbook(BItem.Portal, FileCopyPath)
 					Else
-						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Workbook(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Workbook(BItem.Portal, FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 
 				Else
 					If String.Compare(fi.Extension, ".xlt", True) <> 0 Then
 						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Application).AddBook(FileCopyPath)
 					Else
-						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Application).AddBook(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+						wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Excel.Application).AddBook(FileCopyPath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 					End If
 				End If
 				If (ProgressBItem IsNot Nothing AndAlso ProgressBItem.ProgressBarVisible) Then
@@ -2798,9 +2798,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				ProgressBItem.ProgressBarPercent = 30
 			End If
 			If (Application Is Nothing) Then
-				wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(Me.Portal, FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+				wd = New OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document(Me.Portal, FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 			Else
-				wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.PhysicalFileCopy)
+				wd = CType(Application, OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application).AddDocument(FilePath, OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod.Open)
 			End If
 
 			If (ProgressBItem IsNot Nothing AndAlso ProgressBItem.ProgressBarVisible) Then
@@ -2816,7 +2816,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				wd.Close(True)
 				wd = Nothing
 			ElseIf String.Equals(Verb, "print", StringComparison.InvariantCultureIgnoreCase) Then
-				wd.Print(OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document.PrintRange.AllDocument, "", "", "")
+				wd.Print(OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document.PrintRange.Document, "", "", "")
 				wd.Close(False)
 				wd = Nothing
 			Else

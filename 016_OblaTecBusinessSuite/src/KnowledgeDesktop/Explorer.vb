@@ -150,7 +150,7 @@ Namespace KnowledgeDesktop
 
                 Dim identifierInfo As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(identifierGuid)
 
-                If Portal.User.HasPermission(identifierInfo.SecurityGroupGUID, ItemPermission.Read, identifierInfo, Nothing, Me) Then
+                If Portal.User.HasPermission(identifierInfo.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Read, identifierInfo, Nothing, Me) Then
                     resultGuids.Add(identifierGuid)
                 End If
 
@@ -613,7 +613,7 @@ Namespace KnowledgeDesktop
                                 If idMap.ContainsKey(orig_id) Then
                                     'repeated style
                                     Dim seed As Long = Long.MaxValue
-                                    If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
+                                    If t.Columns.Column("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
                                         seed = Integer.MaxValue
                                     End If
                                     seed += idMapCounter 'to minimize danger of conflict with other views
@@ -738,7 +738,7 @@ Namespace KnowledgeDesktop
                                 Next
 
                                 Dim new_id = Long.MaxValue
-                                If t.Columns("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
+                                If t.Columns.Column("View_ID").DataType <> Global.OblaTec.BW2Global.DataTypeEnum.tLong Then
                                     new_id = Integer.MaxValue
                                 End If
 
@@ -1392,7 +1392,7 @@ Namespace KnowledgeDesktop
 
                                 If Not t Is Nothing Then
                                     t.Filters.Clear()
-                                    t.Filters.Add(t.Columns("View_Parent_View_ID").Index, FilterOperator.Equal, ev.ID)
+                                    t.Filters.Add(t.Columns.Column("View_Parent_View_ID").Index, FilterOperator.Equal, ev.ID)
                                     t.Filters.Filter()
 
                                     t.SortIndexes.Add("View_Order")
@@ -1569,7 +1569,7 @@ Namespace KnowledgeDesktop
             If IsMainExplorer() AndAlso e.Name = "ActionRestrictionQuery" AndAlso e.StringArgument("ActionKey") = "CopyItem" Then
                 'view is no longer "draggable" but we still want to copy views
                 Try
-                    e.Argument("Restriction") = OblaTec.BW2Browser.Infos.ActionInfo.ActionRestrictionStyle.Normal
+                    e.Argument("Restriction") = OblaTec.BW2Browser.Infos.ActionInfo.ActionRestrictionStyle.None
                     e.Handled = True
                 Catch
                 End Try
@@ -1652,7 +1652,7 @@ Namespace KnowledgeDesktop
 
             Dim boi = Portal.ConfigurationInfo.BusinessObjectInfos.Item(Portal.GetItemBOID(itemId))
 
-            If Not Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.Edit, boi, itemId, Me) Then
+            If Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Edit, boi, itemId, Me) Then
                 MsgBox(GetCaptionByKey("NoEditPermissionToAddTag"), "Prime")
                 Return
             End If
@@ -2014,7 +2014,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                         If sgg <> "" Then
                             ' The security group hides the view only when the user has neither
                             ' Read nor System permission on it.
-                            If Not Portal.User.HasPermission(sgg, ItemPermission.Read) AndAlso Not Portal.User.HasPermission(sgg, ItemPermission.System) Then
+                            If Not Portal.User.HasPermission(sgg, Nortavex.ObjectModel.ItemPermission.Read) AndAlso Not Portal.User.HasPermission(sgg, Nortavex.ObjectModel.ItemPermission.System) Then
                                 SetHidden(innertable, i)
                                 hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
                                 IsHide = True
@@ -2062,12 +2062,12 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
 
                                     ' Objects that are not items need System permission. Item
                                     ' objects need Read permission on the open item.
-                                    If boi.Type = Infos.BusinessObjectInfo.ObjectType.NotItem Then
-                                        If Not Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.System, boi, 0, Nothing) Then
+                                    If boi.Type = Infos.BusinessObjectInfo.ObjectType.Overview Then
+                                        If Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.System, boi, 0, Nothing) Then
                                             SetHidden(innertable, i)
                                             hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
                                         End If
-                                    ElseIf Not Portal.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.Read, boi, open_item_id) Then
+                                    ElseIf Not Portal.User.HasPermission(boi.SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Read, boi, open_item_id) Then
                                         SetHidden(innertable, i)
                                         hide(CLng(innertable.GetValue(i, "View_ID"))) = 1
                                     End If
@@ -2936,7 +2936,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                 AddHandler m.OnClick, AddressOf ShowRecycleBinOnMenuItemClick
             End If
 
-            Me.Host.StatusBar.DrawCaptions = Controls.ToolBar.DrawCaptionStyle.Selected
+            Me.Host.StatusBar.DrawCaptions = Controls.ToolBar.DrawCaptionStyle.Particular
             Me.Host.StatusBar.Add(Me.Menus("ShowRecycleBin"))
             Me.Host.StatusBar.AddSeparator()
 

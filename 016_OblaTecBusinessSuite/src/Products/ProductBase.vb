@@ -220,7 +220,7 @@ Public Class ProductBase
                         BusinessSuite.Attributes.AttributeManager.CleanAttributeValues(CRD.Table)
                     End If
                     BusinessSuite.Attributes.AttributeManager.TranslateAttributeValues(CRD.Table, Portal)
-                    Dim sortColumnIndex As Integer = CRD.Table.Columns("ItemAttribute_SortOrder").Index
+                    Dim sortColumnIndex As Integer = CRD.Table.Columns.Column("ItemAttribute_SortOrder").Index
                     ' The sort index is added only once, so repeated refreshes do not stack
                     ' duplicate sort keys.
                     If Not CRD.Table.SortIndexes.Exists(sortColumnIndex) Then
@@ -1073,7 +1073,7 @@ UNION
 
         Dim priceMigrationService As PriceMigration.IPriceMigrationService = Nortavex.ContainerFactory.GetItem(Of PriceMigration.IPriceMigrationService)()
 
-        For Each uniqueId In aci.RelatedItemUniqueIdRange
+        For Each uniqueId As Nortavex.ObjectModel.ItemUniqueId In aci.RelatedItemUniqueIdRange
             ' Items of the variant product object are skipped. Only the other selected items are
             ' migrated.
             If uniqueId.Boid <> Nortavex.Business.Constants.Products.Objects.VariantProduct.Id Then
@@ -1091,7 +1091,7 @@ UNION
 
         Dim priceMigrationService As PriceMigration.IPriceMigrationService = Nortavex.ContainerFactory.GetItem(Of PriceMigration.IPriceMigrationService)()
 
-        For Each uniqueId In aci.RelatedItemUniqueIdRange
+        For Each uniqueId As Nortavex.ObjectModel.ItemUniqueId In aci.RelatedItemUniqueIdRange
             If uniqueId.Boid <> Nortavex.Business.Constants.Products.Objects.VariantProduct.Id Then
                 priceMigrationService.MigratePurchasePrice(uniqueId.Id)
             End If
@@ -1249,10 +1249,10 @@ UNION
         Dim FieldName As String = ""
         ' Translated columns show a display value, so the attribute is looked up through the
         ' column they were translated from.
-        If TG.InnerTable.Columns(CEA.ColumnIndex).IsTranslated Then
-            FieldName = TG.InnerTable.Columns(TG.InnerTable.Columns(CEA.ColumnIndex).TranslatedFrom).Name
+        If TG.InnerTable.Columns.Column(CEA.ColumnIndex).IsTranslated Then
+            FieldName = TG.InnerTable.Columns.Column(TG.InnerTable.Columns.Column(CEA.ColumnIndex).TranslatedFrom).Name
         Else
-            FieldName = TG.InnerTable.Columns(CEA.ColumnIndex).Name
+            FieldName = TG.InnerTable.Columns.Column(CEA.ColumnIndex).Name
         End If
 
         Dim relatedItem As Long = CType(TG.InnerTable.GetValue(CEA.RowIndex, ColumnName), Long)
@@ -1283,7 +1283,7 @@ UNION
         If ColName.Length > s.Length Then
             Dim tab As Table = TG.InnerTable
             Dim v As Object = CEA.EditProperty.Value
-            Dim col As BW2Browser.Tools.Column = tab.Columns(CEA.ColumnIndex)
+            Dim col As BW2Browser.Tools.Column = tab.Columns.Column(CEA.ColumnIndex)
             ColName = ColName.Substring(s.Length)
 
             For Each i In Attribs.Keys
@@ -1477,7 +1477,7 @@ WHERE
         Try
             Dim tg As Controls.TreeGrid = Host.Control(TGName)
             For i1 As Integer = 0 To tg.InnerTable.Columns.Count - 1
-                Dim col As BW2Browser.Tools.Column = tg.InnerTable.Columns(i1)
+                Dim col As BW2Browser.Tools.Column = tg.InnerTable.Columns.Column(i1)
                 ' Both ID and BOID columns are searched for the item ID.
                 If col.DataType = BW2Global.DataTypeEnum.tLong OrElse col.DataType = BW2Global.DataTypeEnum.tLong Then
                     If tg.InnerTable.GetRowIndex(ItemID, col.Name) >= 0 Then
@@ -1581,10 +1581,10 @@ WHERE
 
     Protected Overridable Sub OnAddProductVariantsRules(TG As Controls.TreeGrid)
         TG.Rules.Clear()
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusToDate"), Controls.TreeGridRules.RuleOperator.IsGreaterThanOrEquals, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusFromDate"), Controls.TreeGridRules.RuleOperator.IsLessThanOrEquals, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Is, "[{GetItemIDByGUID(81dfb0c7-6e89-4afc-9f7c-fe6e4dd0f15a)}]",,, Drawing.Color.Green)
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Is, "[{GetItemIDByGUID(57b25a8a-8b2c-497d-8fe1-fcc88fdf4552)}]",,, Drawing.Color.Blue)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusToDate"), Controls.TreeGridRules.RuleOperator.BiggerEqual, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_StatusFromDate"), Controls.TreeGridRules.RuleOperator.SmallerEqual, "[{CurrentDate}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Equal, "[{GetItemIDByGUID(81dfb0c7-6e89-4afc-9f7c-fe6e4dd0f15a)}]",,, Drawing.Color.Green)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ProductVariant_CatalogStatus_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Equal, "[{GetItemIDByGUID(57b25a8a-8b2c-497d-8fe1-fcc88fdf4552)}]",,, Drawing.Color.Blue)
         TG.Rules.TranslateValues()
     End Sub
 
@@ -1721,7 +1721,7 @@ WHERE
 
     Protected Overridable Sub OnAddGenProductInfoRules(TG As Controls.TreeGrid)
         TG.Rules.Clear()
-        TG.Rules.Add(TG.Columns.GetHiddenColumn("ItemAdditional_Status_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Is, "[{GetItemIDByGUID(b0548d35-3a4f-44a7-a2e0-8280d189774f)}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
+        TG.Rules.Add(TG.Columns.GetHiddenColumn("ItemAdditional_Status_Dimension_ID"), Controls.TreeGridRules.RuleOperator.Equal, "[{GetItemIDByGUID(b0548d35-3a4f-44a7-a2e0-8280d189774f)}]",,, Drawing.Color.Gray, "", TriState.UseDefault, TriState.True)
         TG.Rules.TranslateValues()
     End Sub
 

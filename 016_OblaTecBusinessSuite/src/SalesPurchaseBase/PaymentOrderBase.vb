@@ -176,7 +176,7 @@ Namespace SalesPurchaseBase
 			' server's current time.
 			If Me.Properties("PaymentOrder_Status_Dimension_ID").HasChanged = True Then
 				If StatusId = Nortavex.Business.Constants.Purchase.Dimensions.DocumentStatusReleased.ID Then
-					dbs.AddIf(DBCondition.IsNotNull, "SELECT BankAccount_Ebics_ExternalConnector_ID FROM terpBankAccounts WHERE BankAccount_ID=" & CLng(Properties("PaymentOrder_BankAccount_ID").Value))
+					dbs.AddIf(DBCondition.NonEmpty, "SELECT BankAccount_Ebics_ExternalConnector_ID FROM terpBankAccounts WHERE BankAccount_ID=" & CLng(Properties("PaymentOrder_BankAccount_ID").Value))
 					dbs.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_ScheduledDate = DATEADD(SECOND, 15, GETDATE()) FROM terpJobEngineEntries WHERE JobEngineEntry_ProcessorCommand_ID IS NULL AND JobEngineEntry_ProcessorJob_ID=" & Nortavex.Business.Constants.Connectivity.Objects.JobDefinitionEbicsSendOrder.Id)
 					dbs.AddEndIf()
 				End If
@@ -208,7 +208,7 @@ WHERE {3}PaymentOrderItem_PaymentOrder_ID = {4}
 AND {5}PaymentOrderItem_Status IN (
 {6}
 ,{7}
-,{8})", Prefix(), Prefix(), Prefix(), Prefix(), ID, Prefix(), CInt(PaymentOrdersItemsStatus.Pending), CInt(PaymentOrdersItemsStatus.Confirmation), CInt(PaymentOrdersItemsStatus.Rejected))
+,{8})", Prefix(), Prefix(), Prefix(), Prefix(), ID, Prefix(), CInt(PaymentOrderItemStatus.Processing), CInt(PaymentOrderItemStatus.Successful), CInt(PaymentOrderItemStatus.Failed))
 
 						' Nothing means every open item of this order.
 						If itemIds IsNot Nothing Then
@@ -234,7 +234,7 @@ AND {5}PaymentOrderItem_Status IN (
 							' Rejected items are marked failed without a bank account check. The
 							' check runs per item, so items handled before it throws stay
 							' processed.
-							If itemsTable.GetValueAsInt32(i, Prefix() & "PaymentOrderItem_Status") = PaymentOrdersItemsStatus.Rejected Then
+							If itemsTable.GetValueAsInt32(i, Prefix() & "PaymentOrderItem_Status") = PaymentOrderItemStatus.Failed Then
 								p.ConfirmFailed(itemId, Nothing)
 							Else
 								If Not BankAccountAllowsInteractiveConfirmation() Then
@@ -269,7 +269,7 @@ AND {5}PaymentOrderItem_Status IN (
 			ofd.Filter = "XML files (*.xml)|*.xml"
 			ofd.Multiselect = False
 
-			If ofd.ShowDialog = DialogResult.OK Then
+			If ofd.ShowDialog = System.Windows.Forms.DialogResult.OK Then
 				Dim result As String = ProcessPain002(File.ReadAllText(ofd.FileName), aci.GetCallingBusinessItem(False).Portal)
 				aci.GetCallingBusinessItem(False).ShowInformation(Of IInteractive)(result, "Prime", False, Nothing)
 			End If
@@ -295,7 +295,7 @@ AND {5}PaymentOrderItem_Status IN (
 								' during confirmation. An exception leaves the restriction as the
 								' base class set it.
 								If Me.ReadOnly Then
-									cea.Argument("Restriction") = Infos.ActionInfo.ActionRestrictionStyle.Disabled
+									cea.Argument("Restriction") = Infos.ActionInfo.ActionRestrictionStyle.Disable
 									cea.Handled = True
 								End If
 							Catch
