@@ -436,7 +436,7 @@ Partial Public Class BusinessSuiteBase
 
                 Dim listHandlers As List(Of IMoveRelationHandler) = (
                     From handler In Nortavex.ContainerFactory.GetItem(Of IEnumerable(Of IMoveRelationHandler))()
-                    Where handler.CanExecuteFor(lNewGuid, lTableName, lColumnName)).ToList()
+                    Where handler.IsApplicable(lNewGuid, lTableName, lColumnName)).ToList()
 
                 ' Columns that GetRowIndex finds in the primary-key list are skipped, so
                 ' neither handlers nor the UPDATE rewrite them.
