@@ -80,7 +80,7 @@ namespace Nortavex.Business.Job.Sales
 
       private string GetUpdateJobText(LocalizableMessage message, string number)
       {
-         return $"{message.Translate(this.languageNumberLazy.Value)}: {number}";
+         return $"{LocalizableMessageTranslator.Translate(message, this.languageNumberLazy.Value)}: {number}";
       }
    }
 }
