@@ -87,7 +87,7 @@ namespace Nortavex.Business.Sales.Rental
 		/// </summary>
 		public int GetNumberOfInvoicedDays() =>
 			ExistingInvoiceItems
-				.Where(x => x.ItemType == RentalInvoicingItemType.PrimaryServiceDays)
+				.Where(x => x.ItemType == RentalInvoicingItemTypes.Rent)
 				.Sum(x => (int?)x.Quantity)
 				.GetValueOrDefault();
 
