@@ -289,6 +289,32 @@ namespace Nortavex.Business
         }
 
         /// <summary>
+        /// The value that stands for "no id" (a missing item reference).
+        /// </summary>
+        public static class Missing
+        {
+            public const long Int64ZeroValue = 0L;
+        }
+
+        /// <summary>
+        /// Cache formats of preview columns, by the name of their ItemCacheFormat member (the item
+        /// text service reads such a name as that format).
+        /// </summary>
+        public static class CacheFormats
+        {
+            public const string Short = "Short";
+            public const string Medium = "Medium";
+        }
+
+        /// <summary>
+        /// Event names of preview grid actions, as the rows previewer dispatches them.
+        /// </summary>
+        public static class Events
+        {
+            public const string RowCellClickAction = "RowCellClickAction";
+        }
+
+        /// <summary>
         /// Contains items releated to BusinessObjects within the Nortavex.Prime\Activities module.
         /// </summary>
         public static class Activities
