@@ -1,0 +1,9 @@
+namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
+{
+    /// <summary>
+    /// The service name under which Startup registers MyExpensesController.
+    /// </summary>
+    public interface IMyExpensesController
+    {
+    }
+}

@@ -1,0 +1,9 @@
+namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.ServiceManagement
+{
+    /// <summary>
+    /// The service name under which Startup registers MyQuestionsController.
+    /// </summary>
+    public interface IMyQuestionsController
+    {
+    }
+}
