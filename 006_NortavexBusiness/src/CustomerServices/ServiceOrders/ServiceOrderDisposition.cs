@@ -27,6 +27,7 @@ using Control = OblaTec.BW2Browser.Forms.Control;
 using Form = System.Windows.Forms.Form;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 using ToolBar = OblaTec.BW2Browser.Controls.ToolBar;
+using Task = System.Threading.Tasks.Task;
 
 namespace Nortavex.Business.CustomerServices.ServiceOrders
 {

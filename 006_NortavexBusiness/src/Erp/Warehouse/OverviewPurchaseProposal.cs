@@ -13,6 +13,8 @@ using System.Linq;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Nortavex.Business.Preview;
+using Control = OblaTec.BW2Browser.Forms.Control;
+using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 
 namespace Nortavex.Business.ERP.Warehouse
 {

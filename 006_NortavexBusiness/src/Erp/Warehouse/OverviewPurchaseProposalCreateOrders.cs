@@ -12,6 +12,7 @@ using System.Linq;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Nortavex.Business.Preview;
+using Control = OblaTec.BW2Browser.Forms.Control;
 
 namespace Nortavex.Business.ERP.Warehouse
 {

@@ -41,7 +41,7 @@ namespace Nortavex.Business.Purchase.ItemEmails
         }
         public override bool IsApplicable(ItemUniqueId itemUniqueId)
         {
-            return Groups.Documents.IsMember(itemUniqueId.Boid);
+            return Constants.Purchase.Groups.Documents.IsMember(itemUniqueId.Boid);
         }
 
         protected override string GetRequestTemplateName(BusinessItemEmailType messageType)

@@ -33,7 +33,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 
-using ActivitySource = global::ActivitySource;
 using Control = OblaTec.BW2Browser.Forms.Control;
 
 namespace Nortavex.Business.CRM.Activity.Appointments
@@ -1002,7 +1001,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 
         private bool ChangedNotEditablePropertiesForGoogleAppointmentsByUser()
         {
-            if (this.ActivitySource == ActivitySource.GoogleCalendar && !this.Portal.User.IsAPIUser)
+            if (this.ActivitySource == ActivitySource.Google && !this.Portal.User.IsAPIUser)
             {
                 return this.Properties.GetProperties()
                     .Any(c => c.HasChanged && editableOnlyFromGoogleCalendarProperties.Contains(c.Name));
@@ -1355,7 +1354,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 FROM twofCalendarActivities
 WHERE CalendarActivity_ID = {itemID}"));
 
-            if (activitySource == (int)ActivitySource.GoogleCalendar && !deleteInfo.Portal.User.IsAPIUser)
+            if (activitySource == (int)ActivitySource.Google && !deleteInfo.Portal.User.IsAPIUser)
             {
                 throw new LocalizableException("GoogleAppointmentDeleteError");
             }
@@ -1424,7 +1423,7 @@ WHERE CalendarActivity_ID = {itemID}"));
 
         public override void RestoreFromRecycleBin()
         {
-            if (this.ActivitySource == ActivitySource.GoogleCalendar && !this.Portal.User.IsAPIUser)
+            if (this.ActivitySource == ActivitySource.Google && !this.Portal.User.IsAPIUser)
             {
                 throw new LocalizableException("GoogleAppointmentRestoreError");
             }
@@ -2002,7 +2001,7 @@ WHERE Recurrence_ID = {this.RecurrenceId}";
         {
             base.SetReadOnly();
             // Google Calendar appointments cannot be changed locally except for a few properties.
-            if (!this.Portal.User.IsAPIUser && this.ActivitySource == ActivitySource.GoogleCalendar)
+            if (!this.Portal.User.IsAPIUser && this.ActivitySource == ActivitySource.Google)
             {
                 foreach (var property in this.Properties.GetProperties().Where(c => !editablePropertiesForGoogleAppointments.Contains(c.Name)))
                 {

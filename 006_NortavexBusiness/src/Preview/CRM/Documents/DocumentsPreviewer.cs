@@ -17,6 +17,7 @@ using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
 using Nortavex.Business;
 using Nortavex.BW2Client.Extensions;
+using ActionInfo = Nortavex.Previews.Models.ActionInfo;
 
 namespace Nortavex.Business.Preview.CRM.Documents
 {

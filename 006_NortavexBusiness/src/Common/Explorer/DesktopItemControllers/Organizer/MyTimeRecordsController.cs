@@ -22,6 +22,7 @@ using ViewReasonType = Nortavex.Controls.Explorer.DesktopItemViews.Organizer.Tim
 using PeriodInfo = Nortavex.Controls.ResourceDisposition.TimePeriodInfo;
 using ViewPeriodInfo = Nortavex.Controls.Explorer.DesktopItemViews.Organizer.TimePeriodInfo;
 using OblaTec.BusinessSuite;
+using Task = System.Threading.Tasks.Task;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
 {
