@@ -366,22 +366,22 @@ namespace Nortavex.Business.Finance.PaymentOrders
         /// </summary>
         private PaymentMethodType ConvertToPaymentMethodType(long paymentMethodId)
         {
-            if (paymentMethodId == Dimensions.PaymentModeIban.Id)
+            if (paymentMethodId == Constants.Finance.Dimensions.PaymentModeIban.Id)
             {
                 return PaymentMethodType.Iban;
             }
 
-            if (paymentMethodId == Dimensions.PaymentModeSepa.Id)
+            if (paymentMethodId == Constants.Finance.Dimensions.PaymentModeSepa.Id)
             {
                 return PaymentMethodType.Sepa;
             }
 
-            if (paymentMethodId == Dimensions.PaymentModeForeign.Id)
+            if (paymentMethodId == Constants.Finance.Dimensions.PaymentModeForeign.Id)
             {
                 return PaymentMethodType.ForeignIban;
             }
 
-            if (paymentMethodId == Dimensions.PaymentModeQR.Id)
+            if (paymentMethodId == Constants.Finance.Dimensions.PaymentModeQR.Id)
             {
                 return PaymentMethodType.SwissPaymentSlip;
             }

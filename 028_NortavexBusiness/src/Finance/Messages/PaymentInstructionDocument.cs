@@ -12,6 +12,12 @@ namespace Nortavex.Business.Finance.Messages
 
         public string MessageUniqueId { get; set; }
 
+        /// <summary>
+        /// Payment orders already filed for the same bank account and first payment date (part of
+        /// the EZAG file name).
+        /// </summary>
+        public int EzagOrderCount { get; set; }
+
         public IReadOnlyList<PaymentInstructionLine> Lines => lines;
 
         /// <summary>
