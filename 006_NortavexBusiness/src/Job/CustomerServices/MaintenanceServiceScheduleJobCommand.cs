@@ -8,6 +8,7 @@ using Nortavex.Business.Common;
 using static Nortavex.Business.Constants.CustomerServices;
 using Nortavex.Business.CustomerServices.Scheduling;
 using Nortavex.Diagnostics;
+using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Business.Job.CustomerServices
 {

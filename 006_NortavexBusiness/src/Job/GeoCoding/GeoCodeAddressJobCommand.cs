@@ -5,6 +5,7 @@ using OblaTec.BW2Browser.JobEngine;
 using static Nortavex.Business.Constants.Accounts;
 using Nortavex.Business.Location;
 using Nortavex.Diagnostics;
+using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Business.Job.GeoCoding
 {

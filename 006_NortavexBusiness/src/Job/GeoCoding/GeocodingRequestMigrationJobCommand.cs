@@ -5,6 +5,7 @@ using System.Linq;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.Business.Location;
 using Nortavex.Diagnostics;
+using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Job.GeoCoding

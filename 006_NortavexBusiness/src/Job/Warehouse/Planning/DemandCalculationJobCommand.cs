@@ -4,6 +4,7 @@ using System.Linq;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.Business.Warehouse.Planning;
 using Nortavex.Diagnostics;
+using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Business.Job.Warehouse.Planning
 {
