@@ -681,7 +681,7 @@ namespace Nortavex.Business.CRM.Activity
 			// This is a virtual attendee with only Email populated.
 			using (var dbs = this.Portal.CreateTransactionalDBScript())
 			{
-				var provider = new EmailAccountInfoProvider(Portal, EmailFormat.Original, EmailPurpose.Update, null,
+				var provider = new EmailAccountInfoProvider(Portal, EmailFormat.Html, EmailPurpose.ForwardAndReply, null,
 					this.AssigneeUniqueId);
 				// The reply sender is chosen from the addresses the invitation was sent to, so the
 				// decline goes out from the address that received it.

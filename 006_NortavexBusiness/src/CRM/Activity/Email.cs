@@ -556,7 +556,7 @@ namespace Nortavex.Business.CRM.Activity
             // certificate, and the unverified entry only saves it as a file.
             if (sender.Name == "ActionHistory" && e.Name == "Click" && HasPublicKeyToImport)
             {
-                var actionKey = Convert.ToString(e.Argument("Key"));
+                var actionKey = Convert.ToString(e["Key"]);
                 if (actionKey == AttachedCertificateVerifiedKey)
                 {
                     e.Handled = true;

@@ -26,7 +26,7 @@ namespace Nortavex.Business.Preview.Sales
          // command.
          if (Portal.User.IsInRole(Constants.Security.Roles.ECommerce.Guid))
          {
-            Menus.Add(ImportFromEShop, "ImportFromWebShop", "LogProductsShop", string.Empty).SetProperty(MenuItem.CustomData.RibbonProperties, "group=eshop;groupText=eShop");
+            Menus.Add(ImportFromEShop, "ImportFromWebShop", "LogProductsShop", string.Empty).SetProperty(MenuItem.PROPERTIES_KEY, "group=eshop;groupText=eShop");
          }
       }
 

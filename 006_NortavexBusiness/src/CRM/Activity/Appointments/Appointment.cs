@@ -1253,8 +1253,8 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                 {
                     var email = new EmailAccountInfoProvider(
                         this.Portal,
-                        EmailFormat.Plain,
-                        EmailPurpose.General,
+                        EmailFormat.PlainText,
+                        EmailPurpose.NewEmail,
                         null,
                         this.AssigneeUniqueId).
                         GetReplySender(this.Properties["CalendarActivity_InvitationEmail"].ValueAsString.SplitEmailAddresses());
