@@ -136,7 +136,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 			var deleteInfo = portal.CreateDeleteInfo();
 			if (appointmentId != 0)
 			{
-				deleteInfo.SetCustomItem("deleteexceptoccurrenceid", appointmentId);
+				deleteInfo.set_CustomItem("deleteexceptoccurrenceid", appointmentId);
 			}
 			deleteInfo.DeleteItem(recurrenceId, Constants.Activities.Objects.AppointmentRecurrence.Id);
 			portal.PerformDeleteInfo(deleteInfo, dbs);

@@ -38,7 +38,7 @@ AND Recurrence_Master_Recurrence_ID IS NULL";
             ts.Information($"Deleting {itemUniqueIdsToDelete.Count} items for recurrence {recurrenceUniqueId.Id}");
             using (var di = portal.CreateDeleteInfo(null))
             {
-                di.SetCustomItem("deletingrecurrence", 1);
+                di.set_CustomItem("deletingrecurrence", 1);
                 foreach (var itemUniqueId in itemUniqueIdsToDelete)
                 {
                     di.SetForceDelete(itemUniqueId.Id);
