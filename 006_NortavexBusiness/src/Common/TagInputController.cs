@@ -161,7 +161,7 @@ namespace Nortavex.Business.Common
         /// </summary>
         protected virtual void OnTagAdding(TagInputControl.TagAdding tagAdding)
         {
-            string browseGuid = tagAdding.Tag.CustomString(TagCustomDataBrowseGuid);
+            string browseGuid = tagAdding.Tag.get_CustomString(TagCustomDataBrowseGuid);
             if (string.IsNullOrEmpty(browseGuid))
             {
                 return;
@@ -247,7 +247,7 @@ namespace Nortavex.Business.Common
                 result.Text = portal.Cache.GetItemTextMedium(inputData.ItemUniqueId.Id).Trim();
                 result.IconKey = portal.ConfigurationInfo.BusinessObjectInfos[inputData.ItemUniqueId.Boid].PictureKey;
             }
-            result.SetCustomData(TagCustomDataAssignmentUniqueId, inputData.AssignmentUniqueId);
+            result.set_CustomData(TagCustomDataAssignmentUniqueId, inputData.AssignmentUniqueId);
             return result;
         }
 
@@ -270,7 +270,7 @@ namespace Nortavex.Business.Common
                 tagInput.IconKey = groupInfo.PictureKey;
                 tagInput.Text = groupInfo.CurrentCaption;
             }
-            tagInput.SetCustomString(TagCustomDataBrowseGuid, browseGuid);
+            tagInput.set_CustomString(TagCustomDataBrowseGuid, browseGuid);
             return tagInput;
         }
 
@@ -332,7 +332,7 @@ namespace Nortavex.Business.Common
         /// </summary>
         protected static ItemUniqueId GetUniqueIdFromCustomData(TagInput tagInput, string key)
         {
-            return tagInput.CustomData(key) is ItemUniqueId assignmentUniqueId
+            return tagInput.get_CustomData(key) is ItemUniqueId assignmentUniqueId
                 ? assignmentUniqueId
                 : ItemUniqueId.Empty;
         }

@@ -750,7 +750,7 @@ namespace Nortavex.Business.CRM.Activity
                 = recipientsCollection.TagInputs
                     .Select(r => new EmailRecipient(
                         new ItemUniqueId(r.ItemID, r.ItemBOID),
-                        r.CustomString("Email")))
+                        r.get_CustomString("Email")))
                     .ToList();
 
             // Clearing the collection means a second call returns nothing, so the pending
