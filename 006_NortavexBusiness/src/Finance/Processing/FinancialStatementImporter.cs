@@ -262,8 +262,8 @@ namespace Nortavex.Business.Finance.Processing
             biFinancialStatementItem.Properties["FinancialStatementItem_ValueDate"].Value = dataRow.ValueDate;
             biFinancialStatementItem.Properties["FinancialStatementItem_CreditDebitType"].Value =
                 dataRow.TransactionType == BankTransactionType.Debit
-                ? FinancialStatement.FinancialStatementCreditDebitCode.Debit
-                : FinancialStatement.FinancialStatementCreditDebitCode.Credit;
+                ? PrimeDataLoader.FinancialStatementCreditDebitCode.Debit
+                : PrimeDataLoader.FinancialStatementCreditDebitCode.Credit;
             biFinancialStatementItem.Properties["FinancialStatementItem_AdditionalInfo"].Value = dataRow.AdditionalInfo;
         }
 

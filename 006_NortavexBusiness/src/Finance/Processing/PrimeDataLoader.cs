@@ -1024,7 +1024,7 @@ WHERE FinancialStatement_ID = {0}", statementId.Id);
         /// Stored values of the statement item credit or debit column; only Credit is compared,
         /// every other value is treated as debit.
         /// </summary>
-        private enum FinancialStatementCreditDebitCode : byte
+        internal enum FinancialStatementCreditDebitCode : byte
         {
             Credit = 0,
             Debit = 1
