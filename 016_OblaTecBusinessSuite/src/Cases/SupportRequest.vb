@@ -1205,7 +1205,7 @@ FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID = {m_Deliv
 					' afterwards.
 					Using completionHandler As IWorkflowInstanceCompletionHandler = New WorkflowInstanceCompletionHandler(m_biSupportRequest)
 						instanceInfo = WorkflowCreator.CurrentInstance.CreateWorkflowInstance(workflowId, parameters, , AddressOf completionHandler.InstanceCompleted, , , )
-						completionHandler.WaitForWorkflowCompletion()
+						completionHandler.WaitForWorkflowCompletion(True)
 					End Using
 
 					' Only the GUID is stored. The instance ID is looked up later by
