@@ -4,7 +4,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 using Nortavex.Business.ERP.Services;
 using Nortavex.ObjectModel;
 using BW2Browser = OblaTec.BW2Browser;
@@ -42,7 +42,7 @@ namespace Nortavex.Business.Common
 
         public virtual bool CanCloseDueToEnabledAttendanceService(BW2Browser.IInteractive interactive)
         {
-            if (AttendanceService.GetEmployeeAttendanceTimeState() == EmployeeAttendanceTimeState.Attendance)
+            if (AttendanceService.GetEmployeeAttendanceTimeState() == EmployeeAttendanceTimeState.AttendanceTimerRunning)
             {
                 var askInformationInfo = new BW2Browser.AskInformationInfo<BW2Browser.YesNoResult>()
                 {
@@ -135,7 +135,7 @@ namespace Nortavex.Business.Common
                 {
                     foreach (var itemUniqueId in itemUniqueIds)
                     {
-                        var item = portal.OpenItem(itemUniqueId.Id, itemUniqueId.Boid, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Edit);
+                        var item = portal.OpenItem(itemUniqueId.Id, itemUniqueId.Boid, BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             if (!(item is BW2Browser.BusinessObjects.AttachmentItem documentItem))

@@ -6,7 +6,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
-using OblaTec.BusinessSuite.Business;
 using OblaTec.BusinessSuite.Documents;
 using Nortavex.Diagnostics.Extensions;
 
@@ -48,7 +47,7 @@ ORDER BY Item_MutationDate DESC",
                     try
                     {
                         doc = (DocumentBase)Portal.CurrentInstance.OpenItem(docId,
-                            BusinessItem.OpenStyle.OpenStandard);
+                            BusinessItem.OpenStyle.Normal);
 
                         // The document is opened only to copy its file to disk and read the bytes;
                         // the finally block closes it again even if reading fails.
@@ -91,7 +90,7 @@ ORDER BY Item_MutationDate DESC",
                 using (var bitmap = new Bitmap(ms))
                 {
                     var service = Nortavex.ContainerFactory.GetItem<IPictureResizingService>(null);
-                    return service.Resize(bitmap, avatarWidth, avatarHeight, PictureResizingMode.Cut);
+                    return service.Resize(bitmap, avatarWidth, avatarHeight, PictureResizingMode.ResizeToTarget);
                 }
             }
             catch (Exception ex)

@@ -29,7 +29,7 @@ namespace Nortavex.Business.Licensing
             if (this.Host != null)
             {
                 var licenseContractRepresentationService = this.GetLicenseContractRepresentationService();
-                var spreadSheetControl = (SpreadSheetControl)this.Host.Control[ItemsSpreadsheetName];
+                var spreadSheetControl = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
 
                 DateTime earliestAvailableStartDate = licenseContractRepresentationService.GetEarliestAvailableStartDate(spreadSheetControl, this.state);
                 // A start date earlier than the earliest allowed one is moved forward before
@@ -48,7 +48,7 @@ namespace Nortavex.Business.Licensing
       return overview.GetPackagePrice(packageId, quantity);
     }
 
-    [CallableAction(mode: CallableActionMode.Server)]
+    [CallableAction(mode: CallableActionMode.None)]
     public async Task SendLicenseRequest()
     {
       // Saves first so that the request is sent with the stored state of the contract.
@@ -65,7 +65,7 @@ namespace Nortavex.Business.Licensing
       this.Close();
     }
 
-    [CallableAction(mode:CallableActionMode.Server)]
+    [CallableAction(mode:CallableActionMode.None)]
     public async Task RevokeLicenseRequest()
     {
       this.Save();

@@ -5,11 +5,11 @@ namespace Nortavex.Business.Licensing
     using System.Diagnostics;
     using System.Threading.Tasks;
     using OblaTec.BW2Browser.BusinessObjects;
-    using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+    using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
     using OblaTec.BW2Browser.Database;
     using OblaTec.BW2Browser.Forms;
     using OblaTec.BW2Browser.Infos;
-    using OblaTec.BW2Browser.Infos.PropertyInfo;
+    using static OblaTec.BW2Browser.Infos.PropertyInfo;
     using OblaTec.BW2Browser.Tools;
     using OblaTec.BusinessSuite;
     using Nortavex.Business.License;
@@ -39,10 +39,10 @@ namespace Nortavex.Business.Licensing
 
             // Runtime properties are filled from queries rather than stored, and are refreshed on
             // open and on item updates.
-            this.Properties.Add("Runtime_TotalAmount", BusinessPropertyDataTypeEnum.Float, true, ContentType.Null);
-            this.Properties.Add("Runtime_DatabaseQuotaMb", BusinessPropertyDataTypeEnum.Int, true, ContentType.Null);
-            this.Properties.Add("Runtime_ArchiveQuotaMb", BusinessPropertyDataTypeEnum.Int, true, ContentType.Null);
-            this.Properties.Add("Runtime_NumberOfCompanies", BusinessPropertyDataTypeEnum.Int, true, ContentType.Null);
+            this.Properties.Add("Runtime_TotalAmount", BusinessPropertyDataTypeEnum.tDecimal, true, ContentType.ctNormal);
+            this.Properties.Add("Runtime_DatabaseQuotaMb", BusinessPropertyDataTypeEnum.tInteger, true, ContentType.ctNormal);
+            this.Properties.Add("Runtime_ArchiveQuotaMb", BusinessPropertyDataTypeEnum.tInteger, true, ContentType.ctNormal);
+            this.Properties.Add("Runtime_NumberOfCompanies", BusinessPropertyDataTypeEnum.tInteger, true, ContentType.ctNormal);
 
             this.Menus.Add("PrintLicenseContract", "Print", "print");
         }
@@ -108,18 +108,18 @@ namespace Nortavex.Business.Licensing
 
                 switch (quantityType)
                 {
-                    case LicensePackageQuantityType.DatabaseQuota:
+                    case LicensePackageQuantityType.DatabaseQuotaMb:
                         this.Properties["Runtime_DatabaseQuotaMb"].ManagedValue = quantity;
                         break;
-                    case LicensePackageQuantityType.ArchiveQuota:
+                    case LicensePackageQuantityType.ArchiveQuotaMb:
                         this.Properties["Runtime_ArchiveQuotaMb"].ManagedValue = quantity;
                         break;
-                    case LicensePackageQuantityType.Company:
+                    case LicensePackageQuantityType.NumberOfCompanies:
                         // Company rows add the summed amount, while company sets add only the
                         // largest single set size, regardless of how many are bought.
                         this.Properties["Runtime_NumberOfCompanies"].ManagedValue = this.Properties["Runtime_NumberOfCompanies"].ValueAsInt64 + quantity;
                         break;
-                    case LicensePackageQuantityType.CompanySet:
+                    case LicensePackageQuantityType.NumberOfAdditionalCompanies:
                         this.Properties["Runtime_NumberOfCompanies"].ManagedValue = this.Properties["Runtime_NumberOfCompanies"].ValueAsInt64
                             + tbPackageQuantities.GetValueAsDecimal(i, "MaxQuantity");
                         break;
@@ -168,7 +168,7 @@ namespace Nortavex.Business.Licensing
 
         private void PrintLicenseContract(string spreadSheetControlName)
         {
-            SpreadSheetControl ss = (SpreadSheetControl)this.Host.Control(spreadSheetControlName);
+            SpreadSheetControl ss = (SpreadSheetControl)this.Host[spreadSheetControlName];
             if (ss == null)
             {
                 return;
@@ -192,7 +192,7 @@ namespace Nortavex.Business.Licensing
         {
             if (this.Host != null)
             {
-                var ss = (SpreadSheetControl)this.Host.Control(ItemsSpreadsheetName);
+                var ss = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
 
                 if (ss != null)
                 {
@@ -251,7 +251,7 @@ namespace Nortavex.Business.Licensing
                 return;
             }
 
-            SpreadSheetControl ss = (SpreadSheetControl)this.Host.Control(ItemsSpreadsheetName);
+            SpreadSheetControl ss = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
             if (ss == null)
             {
                 return;
@@ -283,12 +283,12 @@ namespace Nortavex.Business.Licensing
 
             // With no spreadsheet shown there are no edited items to write, so only the base save
             // runs.
-            if (this.Host == null || this.Host.Control(ItemsSpreadsheetName) == null)
+            if (this.Host == null || this.Host[ItemsSpreadsheetName] == null)
             {
                 return;
             }
 
-            SpreadSheetControl ss = (SpreadSheetControl)this.Host.Control(ItemsSpreadsheetName);
+            SpreadSheetControl ss = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
             this.GetLicenseContractRepresentationService().SaveContractToDbScript(this, dbs, ss, this.state);
         }
 
@@ -299,7 +299,7 @@ namespace Nortavex.Business.Licensing
                 return;
             }
 
-            var ss = (SpreadSheetControl)this.Host.Control(ItemsSpreadsheetName);
+            var ss = (SpreadSheetControl)this.Host[ItemsSpreadsheetName];
 
             this.GetLicenseContractRepresentationService().UpdateContractProperties(this, ss, this.state);
         }

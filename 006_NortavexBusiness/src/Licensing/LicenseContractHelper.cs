@@ -1,12 +1,9 @@
 using OblaTec.BW2Browser;
-using Constants.Source;
 using Newtonsoft.Json;
 using System;
 using System.Web.UI.WebControls;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.License;
-using Nortavex.Controls.Configuration;
-using Nortavex.Shared.Extensions;
 
 namespace Nortavex.Business.Licensing
 {
@@ -52,11 +49,11 @@ namespace Nortavex.Business.Licensing
         {
             if ("on site".Equals(contractType, StringComparison.InvariantCultureIgnoreCase))
             {
-                return LicenseContractType.OnPremises;
+                return LicenseContractType.OnSite;
             }
             if ("saas".Equals(contractType, StringComparison.InvariantCultureIgnoreCase))
             {
-                return LicenseContractType.Saas;
+                return LicenseContractType.SaaS;
             }
             throw new ArgumentException("[" + contractType + "] is not valid value for LicenseContractType");
         }

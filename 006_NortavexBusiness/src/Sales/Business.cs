@@ -4,7 +4,6 @@ using System.Text;
 using System.Diagnostics;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Search;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
@@ -344,13 +343,13 @@ namespace Nortavex.Business.Sales
 			catch (OblaTec.BW2Browser.BusinessObjects.BW2CancelledException)
 			{
 				ts.TraceEvent(TraceEventType.Warning, 1, "Credit limit update job has been cancelled");
-				base.Status = ResultCode.Cancelled;
+				base.Status = ResultCode.Interrupted;
 			}
 			catch (Exception e)
 			{
 				ts.TraceEvent(TraceEventType.Error, 1, "Credit limit update job failed: " + e.Message);
 				base.UpdateJob("Limit message update failed", 0, 0, 0, 0, OblaTec.BW2Browser.JobEngine.JobNotificationIcon.ID.Warning);
-				base.Status = ResultCode.OK;
+				base.Status = ResultCode.Completed;
 				Reschedule();
 			}
 		}
@@ -567,7 +566,7 @@ AND PurchaseDocument_BOID IN ([{GetItemIDByGuid(342d83f4-b83c-4b0b-8815-5088b192
 			}
 			ts.TraceEvent(TraceEventType.Information, 0, "Deactivating credit limit update job due to registry settings");
 			base.UpdateJob("Job has been deactivated due to registry settings", 0, 0, 0, 0, OblaTec.BW2Browser.JobEngine.JobNotificationIcon.ID.OK);
-			base.Status = ResultCode.OK;
+			base.Status = ResultCode.Completed;
 		}
 
 		/// <summary>

@@ -4,9 +4,7 @@ using System.Threading;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Service;
 using System.Collections.Generic;
-using OblaTec.BW2Global.ClientServer;
 using Nortavex.Business.Service.ItemFollowing;
-using OblaTec.BW2Browser.Licensing;
 using Nortavex.Business.Finance.FixedAssets;
 using Nortavex.Diagnostics.Extensions;
 
@@ -104,13 +102,13 @@ namespace Nortavex.Business.Service
               {
               }
 
-				if (_status == ServicePlugInStatus.Starting)
+				if (_status == ServicePlugInStatus.NotInitialized)
 				{
 					_status = ServicePlugInStatus.Stopped;
 				}
 				else
 				{
-					_status = ServicePlugInStatus.Stopping;
+					_status = ServicePlugInStatus.Terminating;
 				}
 				// Wakes the wait in Start so it sees the new status at once.
 				Monitor.Pulse(this);

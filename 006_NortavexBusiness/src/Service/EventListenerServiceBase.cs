@@ -5,6 +5,7 @@ using System.Threading;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Global;
+using Application = OblaTec.BW2Browser.Application;
 using Nortavex.BW2Client.Extensions;
 using Timer = System.Threading.Timer;
 using System.Diagnostics;
@@ -84,7 +85,7 @@ namespace Nortavex.Business.Service
 
         protected virtual void OnItemEventCreated(OblaTec.BW2Browser.ItemEventArgs e)
         {
-            var type = OblaTec.BW2Global.ServerEventEnum.ItemCreated;
+            var type = OblaTec.BW2Global.ServerEventEnum.CreateEvent;
 
             if (IsItemEventApplicable(e, type))
             {
@@ -94,7 +95,7 @@ namespace Nortavex.Business.Service
 
         protected virtual void OnItemEventDeleted(OblaTec.BW2Browser.ItemEventArgs e)
         {
-            var type = OblaTec.BW2Global.ServerEventEnum.ItemDeleted;
+            var type = OblaTec.BW2Global.ServerEventEnum.DeleteEvent;
 
             if (IsItemEventApplicable(e, type))
             {
@@ -104,7 +105,7 @@ namespace Nortavex.Business.Service
 
         protected virtual void OnItemEventUpdated(OblaTec.BW2Browser.ItemEventArgs e)
         {
-            var type = OblaTec.BW2Global.ServerEventEnum.ItemUpdated;
+            var type = OblaTec.BW2Global.ServerEventEnum.UpdateEvent;
 
             if (IsItemEventApplicable(e, type))
             {

@@ -36,7 +36,7 @@ namespace Nortavex.Business.Activities.Generation
             var targetsData = CampaignTarget.LoadCampaignTargetData(portal, campaignTargetIds);
 
             var campaignId = targetsData.Select(x => x.CampaignId).Distinct().Single();
-            var campaign = portal.OpenTypedItem<Campaign>(campaignId, Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.OpenForUse);
+            var campaign = portal.OpenTypedItem<Campaign>(campaignId, Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.Normal);
             try
             {
                 var subscriptionMode = campaign.CampaignSubscriptionType;
@@ -69,7 +69,7 @@ namespace Nortavex.Business.Activities.Generation
         private bool IsSubscriptionActive(CampaignTargetData campaignTargetData)
         {
             return campaignTargetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.Undefined ||
-                   campaignTargetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.Confirmed;
+                   campaignTargetData.SubscriptionStatus == CampaignTargetSubscriptionStatus.SubscriptionConfirmed;
         }
 
         /// <summary>

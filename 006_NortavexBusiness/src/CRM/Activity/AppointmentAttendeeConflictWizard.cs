@@ -5,10 +5,8 @@ using System.Linq;
 using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.Filters;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Utilities;
 using Nortavex.Business;
 using Nortavex.Business.CRM;
 using Nortavex.Business.Constants.Personnel;
@@ -60,10 +58,10 @@ namespace Nortavex.Business.CRM.Activity
             base.OnCreate();
             this.Properties.Add(
                 AppointmentAttendeeConflictWizard.StartDatePropertyName,
-                BusinessProperty.BusinessPropertyDataTypeEnum.DateTime);
+                BusinessProperty.BusinessPropertyDataTypeEnum.tDate);
             this.Properties.Add(
                 AppointmentAttendeeConflictWizard.EndDatePropertyName,
-                BusinessProperty.BusinessPropertyDataTypeEnum.DateTime);
+                BusinessProperty.BusinessPropertyDataTypeEnum.tDate);
         }
 
         protected override void OnBeforeLayout()
@@ -71,14 +69,14 @@ namespace Nortavex.Business.CRM.Activity
             base.OnBeforeLayout();
             // The grid is restricted to conflict ids; the always-present 0 keeps the list
             // non-empty, and "0 = 1" shows no rows when there are no conflicts.
-            if (this.Host.Control(ConflictingAppointmentTreeGridName) is TreeGrid appointmentGrid)
+            if (this.Host[ConflictingAppointmentTreeGridName] is TreeGrid appointmentGrid)
             {
                 appointmentGrid.SQLRestriction = this.conflictingAppointments.Any()
                     ? $"Activity_ID IN (0, {string.Join(",", this.conflictingAppointments.Select(x => x.UniqueId.Id))})"
                     : "0 = 1";
             }
 
-            if (this.Host.Control(AttendeesTreeGridName) is TreeGrid attendeeGrid)
+            if (this.Host[AttendeesTreeGridName] is TreeGrid attendeeGrid)
             {
                 // Same pattern for attendees: with no ids the grid is empty instead of
                 // unrestricted.

@@ -11,16 +11,13 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Activities;
-using Prime.PluginContracts;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.App.Email;
-using Nortavex.Business.Constants.Common;
+using static Nortavex.Business.Constants.Common;
 using Nortavex.Business.CRM.Documents;
 using Nortavex.Business.CRM.Email;
 using Nortavex.Controls;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
-using Nortavex.Shared;
 using Nortavex.Utils;
 using Constants = Nortavex.Business.Constants;
 using MouseButtons = System.Windows.Forms.MouseButtons;
@@ -153,7 +150,7 @@ namespace Nortavex.Business.CRM.Activity
             {
                 Menus.Add(
                             SendAsConfidentialCheckBoxKey,
-                            CheckBoxMenuItem.CheckBoxStyle.Program2,
+                            CheckBoxMenuItem.CheckBoxStyle.Button,
                             false,
                             SendAsConfidentionalCaptionKey,
                             "ClbEmailConfidential")
@@ -161,7 +158,7 @@ namespace Nortavex.Business.CRM.Activity
 
                 Menus.Add(
                             ReadConfirmationCheckBoxKey,
-                            CheckBoxMenuItem.CheckBoxStyle.Program2,
+                            CheckBoxMenuItem.CheckBoxStyle.Button,
                             false,
                             ReadConfirmationCaptionKey,
                             "ClbEmailReadConfirm")
@@ -169,7 +166,7 @@ namespace Nortavex.Business.CRM.Activity
 
                 Menus.Add(
                             EncryptCheckBoxKey,
-                            CheckBoxMenuItem.CheckBoxStyle.Program2,
+                            CheckBoxMenuItem.CheckBoxStyle.Button,
                             false,
                             EncryptCaptionKey,
                             "ClbEmailEncrypt")
@@ -214,7 +211,7 @@ namespace Nortavex.Business.CRM.Activity
             if (PublicKeyCanBeImported())
             {
                 if (SignatureStatus
-                    == DigitalSignatureStatus.SignatureTrustedAuthority)
+                    == DigitalSignatureStatus.Signed)
                 {
                     Host.AddHistoryEntry(
                         AttachedCertificateVerifiedKey,
@@ -296,7 +293,7 @@ namespace Nortavex.Business.CRM.Activity
                 return;
             }
 
-            if (!(Host.GetControl(AddSignatureIconKey) is Picture icon))
+            if (!(Host[AddSignatureIconKey] is Picture icon))
             {
                 return;
             }
@@ -379,7 +376,7 @@ namespace Nortavex.Business.CRM.Activity
                 return;
             }
 
-            if (!(Host.GetControl(SignatureStateIconKey) is Picture icon))
+            if (!(Host[SignatureStateIconKey] is Picture icon))
             {
                 return;
             }
@@ -389,7 +386,7 @@ namespace Nortavex.Business.CRM.Activity
             // Without the trusted-authority flag the signature is shown as grey, meaning not
             // signed. With the flag plus any other bit set, the exact equality check below turns
             // the icon red.
-            if (!signatureStatus.HasFlag(DigitalSignatureStatus.SignatureTrustedAuthority))
+            if (!signatureStatus.HasFlag(DigitalSignatureStatus.Signed))
             {
                 icon.PictureKey = "GenSealGrey";
                 icon.TooltipText = smimeTooltipHelper.Value.GetSignatureTooltipText(false, SenderEmail);
@@ -401,7 +398,7 @@ namespace Nortavex.Business.CRM.Activity
 
             if (certificateMetadata != null
                 && certificateMetadata.IsValidNow
-                && signatureStatus == DigitalSignatureStatus.SignatureTrustedAuthority)
+                && signatureStatus == DigitalSignatureStatus.Signed)
             {
                 icon.PictureKey = "GenSealGreen";
             }
@@ -419,7 +416,7 @@ namespace Nortavex.Business.CRM.Activity
                 return;
             }
 
-            if (!(Host.GetControl(EncryptionIconKey) is Picture icon))
+            if (!(Host[EncryptionIconKey] is Picture icon))
             {
                 return;
             }
@@ -443,7 +440,7 @@ namespace Nortavex.Business.CRM.Activity
             switch (DecryptionStatus)
             {
                 default:
-                case EmailDecryptionStatus.NotEncrypted:
+                case EmailDecryptionStatus.None:
                     icon.PictureKey = "GenLockGrey";
                     icon.TooltipText = string.Empty;
                     break;
@@ -453,12 +450,12 @@ namespace Nortavex.Business.CRM.Activity
                     icon.TooltipText = GetCaptionByKey("Decrypted");
                     break;
                 
-                case EmailDecryptionStatus.NotDecrypted:
+                case EmailDecryptionStatus.CanNotDecrypt:
                     icon.PictureKey = "GenLockRed";
                     icon.TooltipText = GetCaptionByKey("Encrypted");
                     break;
                 
-                case EmailDecryptionStatus.UntrustedCertificate:
+                case EmailDecryptionStatus.DecryptedInvalidCertificate:
                     icon.PictureKey = "GenLockRed";
                     icon.TooltipText = GetCaptionByKey("UntrustedCertificate");
                     break;
@@ -497,7 +494,7 @@ namespace Nortavex.Business.CRM.Activity
         /// </summary>
         private EmailRecipientEmailTagInputController CreateTagInputController(string controlName)
         {
-            if (!(Host.GetControl(controlName) is TagInputControl))
+            if (!(Host[controlName] is TagInputControl))
             {
                 return null;
             }
@@ -540,11 +537,11 @@ namespace Nortavex.Business.CRM.Activity
                 if (FormHost.FocusControl == toInputController?.tagInputControl)
                 {
                     focusControl = ccTagInputControl?.FocusEnabled == false
-                        ? Host.GetControl("InputControlSubject") : ccTagInputControl;
+                        ? Host["InputControlSubject"] : ccTagInputControl;
                 }
                 else if (FormHost.FocusControl == bccInputController?.tagInputControl)
                 {
-                    focusControl = Host.GetControl("InputControlSubject");
+                    focusControl = Host["InputControlSubject"];
                 }
 
                 if (focusControl != null)
@@ -559,7 +556,7 @@ namespace Nortavex.Business.CRM.Activity
             // certificate, and the unverified entry only saves it as a file.
             if (sender.Name == "ActionHistory" && e.Name == "Click" && HasPublicKeyToImport)
             {
-                var actionKey = Convert.ToString(e.Argument("Key"));
+                var actionKey = Convert.ToString(e["Key"]);
                 if (actionKey == AttachedCertificateVerifiedKey)
                 {
                     e.Handled = true;
@@ -610,7 +607,7 @@ namespace Nortavex.Business.CRM.Activity
 
         #region Public Methods
 
-        [CallableAction(CallableActionMode.Add)]
+        [CallableAction(CallableActionMode.None)]
         public void SaveAsRfc822File()
         {
             string newFilePath = FileDialog.SaveAsDialog(
@@ -658,7 +655,7 @@ namespace Nortavex.Business.CRM.Activity
             return converter.ConvertToBytes(this);
         }
 
-        [CallableAction(CallableActionMode.Program, "FORWARD_ATTACHMENT")]
+        [CallableAction(CallableActionMode.SharedAction, "FORWARD_ATTACHMENT")]
         public static void ForwardAsAttachments(ActionCallerInfo aci)
         {
             try
@@ -753,7 +750,7 @@ namespace Nortavex.Business.CRM.Activity
                 = recipientsCollection.TagInputs
                     .Select(r => new EmailRecipient(
                         new ItemUniqueId(r.ItemID, r.ItemBOID),
-                        r.CustomString("Email")))
+                        r.get_CustomString("Email")))
                     .ToList();
 
             // Clearing the collection means a second call returns nothing, so the pending

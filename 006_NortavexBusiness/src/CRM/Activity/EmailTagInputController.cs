@@ -6,10 +6,8 @@ using OblaTec.BusinessSuite.Activities;
 using Nortavex.ObjectModel;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;
-using OblaTec.BW2Browser.Controls.CanvasControl;
 using System.Collections.Generic;
 using System;
-using Nortavex.ComponentModel;
 using OblaTec.BW2Browser.Forms;
 
 namespace Nortavex.Business.CRM.Activity
@@ -173,7 +171,7 @@ namespace Nortavex.Business.CRM.Activity
 		private void BrowseForEmails(string browseGuid)
 		{
 			var filter = GetSqlRestrictionByActiveEmailAddress(browseGuid);
-			MessageBoxButton confirmButton = MessageBoxButton.Ok;
+			MessageBoxButton confirmButton = MessageBoxButton.OK;
 			var browsedItems = owner.BrowseMultiSelect(browseGuid, filter, string.Empty, ref confirmButton);
 			if (browsedItems == null || !browsedItems.Any())
 			{
@@ -203,7 +201,7 @@ namespace Nortavex.Business.CRM.Activity
 				extraWhere += " AND ([{IsAdmin()}] = 0 OR [{SQLTemplate.MailDistributionLists.WhereGlobalListSecurity}])";
 			}
 
-			MessageBoxButton confirmButton = MessageBoxButton.Ok;
+			MessageBoxButton confirmButton = MessageBoxButton.OK;
 			var browsedItems = owner.BrowseMultiSelect(browseGuid, extraWhere, string.Empty, ref confirmButton);
 			if (browsedItems == null || !browsedItems.Any())
 			{

@@ -12,6 +12,7 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.JobEngine;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
+using Application = OblaTec.BW2Browser.Application;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Common;
 
@@ -144,7 +145,7 @@ namespace Nortavex.Business.CRM.Activity
 		{
 			get
 			{
-				var formHost = Host?.get_Control("formHostRecurrenceControl") as FormHost;
+				var formHost = Host?["formHostRecurrenceControl"] as FormHost;
 				return (RecurrenceControl) formHost?.BusinessItem;
 			}
 		}
@@ -221,7 +222,7 @@ namespace Nortavex.Business.CRM.Activity
 					// finally.
 					var createdRecurrence = RecurrenceFactory.CreateRecurrence(this);
 					var differences = value.GetDifferences(createdRecurrence);
-					if (differences != RecurrenceDifferences.NoDifference)
+					if (differences != RecurrenceDifferences.None)
 					{
 						throw new InvalidOperationException(
 							string.Format("Assigned recurrence is different from the value: {0}", differences));
@@ -260,9 +261,9 @@ namespace Nortavex.Business.CRM.Activity
 
 			Properties.Add(
 				"Runtime_Duration",
-				/*dataType = */BusinessProperty.BusinessPropertyDataTypeEnum.bdFloat,
+				/*dataType = */BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal,
 				/*calculated = */true,
-				/*contentType = */PropertyInfo.ContentType.None);
+				/*contentType = */PropertyInfo.ContentType.ctNormal);
 
 			SetDuration();
 			var listItems = new ListItems(false);
@@ -741,8 +742,8 @@ namespace Nortavex.Business.CRM.Activity
 
 			// && binds tighter than ||, so the ID and type checks apply only to sveDeleted. Every
 			// sveUpdated event gets through.
-			if (se.EventType == ServerEventEnum.sveUpdated ||
-				se.EventType == ServerEventEnum.sveDeleted &&
+			if (se.EventType == ServerEventEnum.UpdateEvent ||
+				se.EventType == ServerEventEnum.DeleteEvent &&
 				se.Item_ID is long &&
 				Convert.ToInt64(se.Item_ID) == ID)
 			{
@@ -750,7 +751,7 @@ namespace Nortavex.Business.CRM.Activity
 				{
 					// For a delete, private routing is skipped when the privacy value has been
 					// edited and not saved.
-					if (se.EventType == ServerEventEnum.sveUpdated || !Properties["Recurrence_Private_Dimension_ID"].HasChanged)
+					if (se.EventType == ServerEventEnum.UpdateEvent || !Properties["Recurrence_Private_Dimension_ID"].HasChanged)
 					{
 						var assigneeId = Properties["Recurrence_Personnel_ID"]
 							.ValueAsInt64;

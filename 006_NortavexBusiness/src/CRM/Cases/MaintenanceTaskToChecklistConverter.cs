@@ -4,9 +4,8 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Global.Extensions;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.CRM.Cases;
 using Nortavex.ObjectModel;
 using OblaTec.BW2Browser.Tools;
@@ -93,7 +92,7 @@ ORDER BY MaintenanceTask_MaintenanceService_ID, MaintenanceTask_NodeOrder")
                     MaintenanceServiceId = r.AsInt64("MaintenanceTask_MaintenanceService_ID"),
                     MaintenanceTaskId = r.AsInt64("MaintenanceTask_ID"),
                     Name = r.AsString("MaintenanceTask_Name"),
-                    Status = ChecklistItemStatus.Defined
+                    Status = ChecklistItemStatus.NotStarted
                 })
                 .ToList();
         }
@@ -171,7 +170,7 @@ ORDER BY ChecklistItem_NodeOrder");
                     try
                     {
                        checkListItem= portal.Application.StartItem.OpenItem(checkListItemRow.AsInt64("ChecklistItem_ID"),
-                            BusinessItem.OpenStyle.SuspendLists, null);
+                            BusinessItem.OpenStyle.Normal, null);
 
                         checkListItem.Properties["ChecklistItem_NodeOrder"].Value = nodeOrder + 1;
 

@@ -66,7 +66,7 @@ namespace Nortavex.Business.CRM.Documents
             try
             {
                 documentItem = portal.OpenTypedItem<DocumentBase>(documentId, documentBOID,
-                    BusinessItem.OpenStyle.IsEditing);
+                    BusinessItem.OpenStyle.OpenForWrite);
                 var documentArchiveFilePath = this.GetArchivedDocumentPath(serverArchivePath, documentItem.GUID, documentItem.Extension);
 
                 var documentArchiveFilePathBasePath = Path.GetDirectoryName(documentArchiveFilePath);
@@ -77,7 +77,7 @@ namespace Nortavex.Business.CRM.Documents
                 }
 
                 //since we will update database, we need to save protocol as well
-                SaveDocumentProtocol(documentItem, userId, DocumentActionType.DocumentRestoredFromArchive);
+                SaveDocumentProtocol(documentItem, userId, DocumentActionType.RestoreArchieve);
 
                 // Selects only versions whose data row is gone, i.e. versions whose content was
                 // moved to the archive.
@@ -132,7 +132,7 @@ namespace Nortavex.Business.CRM.Documents
                 {
                     try
                     {
-                        documentItem = portal.OpenTypedItem<DocumentBase>(documentId, documentBOID, BusinessItem.OpenStyle.IsNormal);
+                        documentItem = portal.OpenTypedItem<DocumentBase>(documentId, documentBOID, BusinessItem.OpenStyle.Normal);
                         // Hash comparison of the restored copy against the archive file decides
                         // whether the archive files may be deleted.
                         var documentCopyPathAfterRestore = documentItem.GetDocumentCopy(); //the GetDocumentCopy queries the document-file from fileserver to hard-drive
@@ -221,7 +221,7 @@ namespace Nortavex.Business.CRM.Documents
             try
             {
                 documentItem = portal.OpenTypedItem<DocumentBase>(documentId, documentBoid,
-                    BusinessItem.OpenStyle.IsEditing);
+                    BusinessItem.OpenStyle.OpenForWrite);
 
                 // Inline, already archived and web-active documents are refused before anything is
                 // logged or moved.
@@ -240,7 +240,7 @@ namespace Nortavex.Business.CRM.Documents
                     throw new InvalidOperationException($"Document is web active: id = {documentId}. Aborting achiving of the document....");
                 }
 
-                SaveDocumentProtocol(documentItem, userId, DocumentActionType.DocumentSentToArchive);
+                SaveDocumentProtocol(documentItem, userId, DocumentActionType.Archieve);
 
                 var localCopyPath = documentItem.GetLocalCopyPath();
                 // The file server copy is written to a local temporary directory that is later

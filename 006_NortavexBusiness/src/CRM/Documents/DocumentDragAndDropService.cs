@@ -5,12 +5,9 @@ namespace Nortavex.Business.CRM.Documents
     using System.Linq;
     using OblaTec.BW2Browser.BusinessObjects;
     using OblaTec.BW2Browser.Controls;
-    using OblaTec.BW2Browser.Controls.TreeGrid;
+    using static OblaTec.BW2Browser.Controls.TreeGrid;
     using OblaTec.BW2Browser.Forms;
     using Nortavex.ObjectModel;
-    using Nortavex.Business.DocumentManagement;
-    using Nortavex.Business.DocumentManagement.IoC;
-    using Nortavex.Business.Managers;
     using System.Windows.Forms;
 
     public class DocumentDragAndDropService : IDocumentDragAndDropService
@@ -42,7 +39,7 @@ namespace Nortavex.Business.CRM.Documents
             }
 
             var documentService = ContainerFactory.GetItem<IDocumentService>();
-            var documentDataObject = (OblaTec.BW2Browser.Controls.PortalDocumentDataObject)e.get_Argument("PortalDocumentDataObject");
+            var documentDataObject = (OblaTec.BW2Browser.Controls.PortalDocumentDataObject)e["PortalDocumentDataObject"];
 
             if (documentDataObject != null)
             {
@@ -68,7 +65,7 @@ namespace Nortavex.Business.CRM.Documents
             }
             else
             {
-                var fileDataObject = (IDataObject)e.get_Argument("FilePathDataObject");
+                var fileDataObject = (IDataObject)e["FilePathDataObject"];
 
                 if (fileDataObject == null)
                 {
@@ -105,7 +102,7 @@ namespace Nortavex.Business.CRM.Documents
 
                 // Source files are deleted only for a Move and only after every file was attached
                 // or copied; deletion failures are logged, not raised, so the drop still succeeds.
-                if ((DragDropEffects)e.get_Argument("Effect") == DragDropEffects.Move)
+                if ((DragDropEffects)e["Effect"] == DragDropEffects.Move)
                 {
                     // attempting to delete source files
                     foreach (var file in fileList)

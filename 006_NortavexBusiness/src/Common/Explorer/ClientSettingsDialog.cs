@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using Nortavex;
-using Nortavex.BW2Client.Extensions.ForeignContentCacheManagment;
 using Nortavex.BW2Client.Extensions.UserSettings.Storage;
 using BW2Browser = OblaTec.BW2Browser;
 using Control = OblaTec.BW2Browser.Forms.Control;
@@ -46,8 +45,8 @@ namespace Nortavex.Business.Common.Explorer
             // Initial values are set with change notification suppressed so OnPropertyChanged does
             // not run its exclusivity logic during creation.
             SuppressPropertyChanged = true;
-            Properties.Add(LocalSettingsPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean);
-            Properties.Add(DatabaseSettingsPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean);
+            Properties.Add(LocalSettingsPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean);
+            Properties.Add(DatabaseSettingsPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean);
 
             var isCurrentSettingsStoredInDatabase = this.Portal.User.AreUserSettingStoredInDatabase;
             Properties[DatabaseSettingsPropertyName].ManagedValue = isCurrentSettingsStoredInDatabase;
@@ -241,15 +240,15 @@ namespace Nortavex.Business.Common.Explorer
             // read-only state is correct when the layout is built.
             if (this.Host != null)
             {
-                var button = this.Host.get_Control(ActivateDefaultSettingsButtonName) as BW2Browser.Controls.Button;
+                var button = this.Host[ActivateDefaultSettingsButtonName] as BW2Browser.Controls.Button;
                 button.CaptionKey = this.isDefaultSettingsEditActivated
                         ? "UserSettings.DeactivateDefaultUserSettings"
                         : "UserSettings.ActivateDefaultUserSettings";
 
-                var saveSettingsButton = this.Host.get_Control(SaveSettingsStorageButtonName) as BW2Browser.Controls.Button;
+                var saveSettingsButton = this.Host[SaveSettingsStorageButtonName] as BW2Browser.Controls.Button;
                 saveSettingsButton.Enabled = !this.isDefaultSettingsEditActivated;
 
-                var resetSettingsButton = this.Host.get_Control(ResetSettingsButtonName) as BW2Browser.Controls.Button;
+                var resetSettingsButton = this.Host[ResetSettingsButtonName] as BW2Browser.Controls.Button;
                 resetSettingsButton.Enabled = !this.isDefaultSettingsEditActivated;
             }
         }

@@ -6,13 +6,11 @@ namespace Nortavex.Business.Common.Explorer
     using System.Linq;
     using System.Text;
     using System.Threading.Tasks;
-    using Nortavex.Business.Common.Identity;
     using Nortavex.Controls.Explorer;
     using Nortavex.Controls.MenuActions;
-    using Nortavex.Controls.References;
     using OblaTec.BW2Browser;
     using OblaTec.BW2Browser.BusinessObjects;
-    using OblaTec.BW2Browser.ImageCache;
+    using static OblaTec.BW2Browser.ImageCache;
     using OblaTec.BW2Browser.Infos;
     using OblaTec.BusinessSuite;
     using Nortavex.ObjectModel;
@@ -77,12 +75,12 @@ namespace Nortavex.Business.Common.Explorer
             // below always find them.
             if (!this.item.Properties.Exists("Runtime_Selected_View_ID"))
             {
-                this.item.Properties.Add("Runtime_Selected_View_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.System, 0);
+                this.item.Properties.Add("Runtime_Selected_View_ID", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             }
 
             if (!this.item.Properties.Exists("Runtime_View_GridFilterId"))
             {
-                this.item.Properties.Add("Runtime_View_GridFilterId", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.System, 0);
+                this.item.Properties.Add("Runtime_View_GridFilterId", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             }
 
             var selectedViewIdProperty = this.item.Properties["Runtime_Selected_View_ID"];
@@ -288,7 +286,7 @@ namespace Nortavex.Business.Common.Explorer
                         Id = tag.Id,
                         BusinessObjectId = tag.BusinessObjectId,
                         ParentId = tag.ParentId == 0 ? this.item.BusinessObject.ID : tag.ParentId,
-                        Image = this.item.Portal.Images.GetImage(imageName, new Size(16, 16), MatchingRule.Equal),
+                        Image = this.item.Portal.Images.GetImage(imageName, new Size(16, 16), MatchingRule.Exact),
                         Text = item.Portal.Cache.GetItemTextShort(tag.Id),
                         GridFilterId = filterId
                     };

@@ -6,7 +6,6 @@ using System.Threading.Tasks;
 using System.Web;
 using OblaTec.BW2Browser;
 using JetBrains.Annotations;
-using Nortavex.Business.CaPortal;
 using Nortavex.Utils;
 
 
@@ -171,7 +170,7 @@ namespace Nortavex.Business.Common.HtmlTemplates
             if (replacements.TryGetValueAsId(key, out var id))
             {
                 return string.IsNullOrEmpty(format)
-                    ? businessItemTextService.Value.GetText(id, ItemCacheFormat.State, languageNumber)
+                    ? businessItemTextService.Value.GetText(id, ItemCacheFormat.Medium, languageNumber)
                     : businessItemTextService.Value.GetText(id, format, languageNumber);
             }
 

@@ -1,4 +1,4 @@
-using OblaTec.BW2Browser.BusinessObjects.BusinessItem;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
 using OblaTec.BW2Global;
@@ -15,7 +15,7 @@ namespace Nortavex.Business.Common.ItemFollowing
         {
             base.OnPostServerEvent(se, ref cancel);
 
-            if (se.EventType != ServerEventEnum.AfterCreateAndUpdateEvents)
+            if (se.EventType != ServerEventEnum.CreateEvent && se.EventType != ServerEventEnum.UpdateEvent)
                 return;
 
             se.DataDictionary["UserCreateEventSubscription_BusinessObject_ID"] = Properties["UserCreateEventSubscription_BusinessObject_ID"].ValueAsInt64.ToString();

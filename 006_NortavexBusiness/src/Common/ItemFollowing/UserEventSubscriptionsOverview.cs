@@ -5,42 +5,16 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
 using System.Windows.Forms;
-using OblaTec.BW2Browser.BusinessObjects.AampBusinessItem;
-using OblaTec.BW2Browser.BusinessObjects.Constants;
-using OblaTec.BW2Browser.BusinessObjects.Constants.BusinessItemTypeConstants;
-using OblaTec.BW2Browser.BusinessObjects.DataPreference;
-using OblaTec.BW2Browser.Cache;
-using OblaTec.BW2Browser.Constants;
-using OblaTec.BW2Browser.Constants.LanguageCodes;
+using static OblaTec.BW2Browser.Cache;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Controls.DashBoards;
-using OblaTec.BW2Browser.Controls.PageControls;
-using OblaTec.BW2Browser.Controls.PageControls.CustomizeTemplates;
-using OblaTec.BW2Browser.Controls.Permissions;
-using OblaTec.BW2Browser.Forms.LayoutTemplates;
-using OblaTec.BW2Browser.Layout;
-using OblaTec.BW2Browser.Navigation.Item;
-using OblaTec.BW2Browser.ObjectDescription.StringListsDescriptions;
-using OblaTec.BW2Browser.Remote;
-using OblaTec.BW2Browser.Security;
 using OblaTec.BW2Browser.Tools;
-using OblaTec.BW2Browser.WorkFlow;
 using OblaTec.BusinessSuite;
-using OblaTec.BusinessSuite.BusinessItemDescriptions;
-using OblaTec.BusinessSuite.PriceLists;
 using OblaTec.BusinessSuite.Reports;
-using OblaTec.BusinessSuite.SmartObservers;
-using OblaTec.BusinessSuite.SmartSearches;
-using OblaTec.BusinessSuite.Templates;
 using OblaTec.BW2Global;
-using OblaTec.BusinessSuite.HelpViewers;
 using OblaTec.BusinessSuite.Search;
-using PROM.Helpers.BW2;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.CRM.ItemFollowing;
-using Nortavex.Business.CRM.ItemFollowing.Templates.Base;
-using Nortavex.Business.Constants.Common.Groups;
-using Nortavex.Business.Constants.Common.Objects;
+using static Nortavex.Business.Constants.Common.Groups;
+using static Nortavex.Business.Constants.Common.Objects;
 
 namespace Nortavex.Business.Common.ItemFollowing
 {
@@ -102,8 +76,8 @@ namespace Nortavex.Business.Common.ItemFollowing
             base.OnLayoutComplete();
             // A layout without one of these grids leaves the field null. Every method that uses
             // the grids then skips it and treats it as having no selection.
-            CreateSubscriptionsTreeGrid = Host.Control[CreateSubscriptionsTreeGridName] as TreeGrid;
-            AssignmentSubscriptionsTreeGrid = Host.Control[AssignmentSubscriptionsTreeGridName] as TreeGrid;
+            CreateSubscriptionsTreeGrid = Host[CreateSubscriptionsTreeGridName] as TreeGrid;
+            AssignmentSubscriptionsTreeGrid = Host[AssignmentSubscriptionsTreeGridName] as TreeGrid;
 
             InitCreateSubscriptionsTreeGrid();
             InitAssignmentSubscriptionsTreeGrid();
@@ -117,8 +91,8 @@ namespace Nortavex.Business.Common.ItemFollowing
             }
 
             var table = CreateSubscriptionsTreeGrid.InnerTable;
-            table.Columns.Add("Runtime_BusinessObject_ID", DataTypeEnum.LongInteger);
-            table.Columns.Add(EnabledColumnName, DataTypeEnum.Boolean);
+            table.Columns.Add("Runtime_BusinessObject_ID", DataTypeEnum.tLong);
+            table.Columns.Add(EnabledColumnName, DataTypeEnum.tBoolean);
 
             foreach (var boid in GetPossibleCreateSubscriptions())
             {
@@ -171,10 +145,10 @@ WHERE UserCreateEventSubscription_User_ID = {Portal.User.ID}";
             }
 
             var table = AssignmentSubscriptionsTreeGrid.InnerTable;
-            table.Columns.Add("Runtime_BusinessObject_ID", DataTypeEnum.LongInteger);
-            table.Columns.Add("Runtime_PropertyName", DataTypeEnum.String);
-            table.Columns.Add("Runtime_PropertyName_Caption", DataTypeEnum.String);
-            table.Columns.Add(EnabledColumnName, DataTypeEnum.Boolean);
+            table.Columns.Add("Runtime_BusinessObject_ID", DataTypeEnum.tLong);
+            table.Columns.Add("Runtime_PropertyName", DataTypeEnum.tString);
+            table.Columns.Add("Runtime_PropertyName_Caption", DataTypeEnum.tString);
+            table.Columns.Add(EnabledColumnName, DataTypeEnum.tBoolean);
 
             foreach (var entry in GetPossibleAssignmentSubscriptions())
             {

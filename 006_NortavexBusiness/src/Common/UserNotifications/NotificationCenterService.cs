@@ -10,7 +10,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;
 using Constants = Nortavex.Business.Constants;
@@ -186,7 +186,7 @@ namespace Nortavex.Business.Common.UserNotifications
             {
                 // Recover mode is used so the comment can still be opened. The finally block
                 // closes it whether or not it turns out to be a Comment.
-                bItem = portal.OpenItem(itemId.Id, itemId.Boid, BusinessItem.OpenStyle.Recover);
+                bItem = portal.OpenItem(itemId.Id, itemId.Boid, BusinessItem.OpenStyle.Normal);
                 if (bItem is Comment comment)
                 {
                     using (var dbScript = portal.CreateDBScript())

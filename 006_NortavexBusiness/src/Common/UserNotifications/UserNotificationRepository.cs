@@ -7,7 +7,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;
 
@@ -182,7 +182,7 @@ UserNotification_Team_ID IN ({string.Join(",", teamIds)})
 		public async Task Close(long notificationId) {
 			// Closing stamps the Closed date rather than deleting the row, so closed notifications
 			// simply drop out of the active queries.
-			var item = Portal.OpenItem(notificationId, Constants.Common.Objects.UserNotification.Id, BusinessItem.OpenStyle.UpdateBOID);
+			var item = Portal.OpenItem(notificationId, Constants.Common.Objects.UserNotification.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try {
 				item.Properties["UserNotification_Closed"].Value = DateTime.Now;
 				item.SaveAndClose();

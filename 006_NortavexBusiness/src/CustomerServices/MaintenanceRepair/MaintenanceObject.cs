@@ -5,19 +5,14 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Global;
 using OblaTec.BusinessSuite;
-using BW2Client.BusinessSystem;
 using Nortavex.Business;
 using System.Windows.Forms;
 using System.Diagnostics;
 using Nortavex.Business.Finance.FixedAssets;
-using Nortavex.ConnectivityGoogle;
 using Nortavex.Workflows;
-using Nortavex.DocumentManagement;
-using Nortavex.Estimates;
 using System.Linq;
 using Constants=OblaTec.BusinessSuite.Constants;
 using Control=OblaTec.BW2Browser.Forms.Control;
-using Nortavex.DataAccess;
 using System.Threading.Tasks;
 using System.Threading;
 using Nortavex.BW2Client.Extensions;
@@ -51,7 +46,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
 
         private Lazy<bool> isCommissioningDateReadOnlyLazy;
 
-        [CallableAction(CallableActionMode.Context)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void OpenServiceOccurrenceValidationWizard(ActionCallerInfo aci)
         {
             var wizard = (ServiceOccurrenceValidationWizard)aci.GetCallingBusinessItem().Portal
@@ -60,7 +55,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
             wizard.ShowDialog();
         }
 
-        [CallableAction(CallableActionMode.Context)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void CreateDepreciationTransactions(ActionCallerInfo aci)
         {
             MessageBoxButton messageBoxResult = MessageBoxButton.OK;
@@ -219,7 +214,7 @@ AND FinancialAccount_ItemSecurityActive = 1 AND NOT EXISTS (
             // client locale.
             if (UpdateValuationOnChangePropertyNames.Any(x => Properties[x].HasChanged))
             {
-                if (se.EventType == ServerEventEnum.Create || se.EventType == ServerEventEnum.Save)
+                if (se.EventType == ServerEventEnum.CreateEvent || se.EventType == ServerEventEnum.UpdateEvent)
                 {
                     se.DataDictionary[Constants.CustomerServices.PropertyNames.MaintenanceObject.Input.InvestmentAmountCC] = InputInvestmentAmount.ToString(System.Globalization.CultureInfo.InvariantCulture);
                 }

@@ -1,6 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Filtering;
 using OblaTec.BW2Browser.Forms;
 using Nortavex.Business.CustomerServices.Scheduling;
 using Nortavex.Business.Recurrence;
@@ -93,7 +92,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
             {
                 // Returns null when the embedded control is missing or already closed, so callers
                 // must null-check before use.
-                var control = ((this.Host?.get_Control("formHostRecurrenceControl") as FormHost)?.BusinessItem as RecurrenceControl);
+                var control = ((this.Host?["formHostRecurrenceControl"] as FormHost)?.BusinessItem as RecurrenceControl);
                 if (control == null || control.IsClosed)
                 {
                     return null;
@@ -169,8 +168,8 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
 
             // Runtime-only properties. They are added before the edit-mode return, so they exist
             // in every mode that later code reads.
-            var propertyIsPermanently = Properties.Add(PropertyNameForIsPermanently, BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeBoolean);
-            var propertyCountOfOccurrences = Properties.Add(PropertyNameForCountOfOccurrences, BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeInt);
+            var propertyIsPermanently = Properties.Add(PropertyNameForIsPermanently, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean);
+            var propertyCountOfOccurrences = Properties.Add(PropertyNameForCountOfOccurrences, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger);
 
             if (EnteringEditmode)
             {
@@ -393,7 +392,7 @@ WHERE [MaintenanceServiceOccurrence_MaintenanceObjectService_ID] = {0}", ID);
                 return;
             }
 
-            var service = Portal.OpenItem(property.ValueAsInt64, BusinessItem.OpenStyle.OpenForBrowsingOnly);
+            var service = Portal.OpenItem(property.ValueAsInt64, BusinessItem.OpenStyle.OpenReadOnly);
             try
             {
                 Properties[PropertyNameForPatternDimensionId].Value = service.Properties[PropertyNameForServicePatternDimensionId].Value;

@@ -2,8 +2,6 @@ using System;
 using OblaTec.BusinessSuite;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BusinessSuite.NortavexAssembly;
-using OblaTec.BW2Browser.DatabaseFramework;
 using OblaTec.BW2Browser.Infos;
 
 namespace Nortavex.Business.CustomerServices.Rental
@@ -36,7 +34,7 @@ namespace Nortavex.Business.CustomerServices.Rental
                 // case, so "item_" is skipped too.
                 if (!propertyInfo.Name.StartsWith(SystemTablePrefix, StringComparison.InvariantCultureIgnoreCase))
                 {
-                    Properties.Add(propertyInfo.Name, propertyInfo.DataType, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Unknown, 0);
+                    Properties.Add(propertyInfo.Name, propertyInfo.DataType, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
                 }
             }
 

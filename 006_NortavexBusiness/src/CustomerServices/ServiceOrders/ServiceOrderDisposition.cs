@@ -27,6 +27,7 @@ using Control = OblaTec.BW2Browser.Forms.Control;
 using Form = System.Windows.Forms.Form;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 using ToolBar = OblaTec.BW2Browser.Controls.ToolBar;
+using Task = System.Threading.Tasks.Task;
 
 namespace Nortavex.Business.CustomerServices.ServiceOrders
 {
@@ -295,7 +296,7 @@ WHERE
 
         protected virtual void ChangeServiceOrder(ServiceOrderInfo serviceOrder)
         {
-            var item = portal.OpenItem(serviceOrder.Id, BusinessItem.OpenStyle.ForUpdate);
+            var item = portal.OpenItem(serviceOrder.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 //Correct start date

@@ -8,9 +8,7 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
 
-using Nortavex.BW2Client.Extensions.Forms;
 using Nortavex.BW2Client.Extensions.Grid;
-using Nortavex.BW2Client.Extensions.Utils;
 using Nortavex.Business.Common;
 using Nortavex.Connectivity.Google.Maps;
 
@@ -23,7 +21,7 @@ namespace Nortavex.Business.Erp.RoutePlans
             // Node-order actions on the items grid reorder the column named by the subclass.
             base.OnLayout();
 
-            TreeGrid grid = (TreeGrid) Host.get_Control("TGItems");
+            TreeGrid grid = (TreeGrid) Host["TGItems"];
             grid.AddNodeOrderActions(new NodeOrderInfo(this.GetItemodeOrderColumnName()));
         }
 
@@ -59,7 +57,7 @@ namespace Nortavex.Business.Erp.RoutePlans
 
         protected abstract Table[] GetWaypointsTables();
 
-        [CallableAction(CallableActionMode.Instance)]
+        [CallableAction(CallableActionMode.None)]
         public void ShowOnGoogleMap()
         {
             var documentAccountsTables = GetWaypointsTables();

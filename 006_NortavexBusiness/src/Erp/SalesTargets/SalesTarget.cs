@@ -6,7 +6,7 @@ using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Financials.Budgets;
-using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using Nortavex.Business.ERP.SalesTargets.Aggregation;
 using Nortavex.Utils;
 using Constants = Nortavex.Constants;
@@ -23,13 +23,13 @@ namespace Nortavex.Business.ERP.SalesTargets
         protected override void OnCreate()
         {
             base.OnCreate();
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_DateFrom, BusinessPropertyDataTypeEnum.DateTime, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 );
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_DateTo, BusinessPropertyDataTypeEnum.DateTime, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 );
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_AggregateByEmployee, BusinessPropertyDataTypeEnum.Boolean, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 );
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_DateFrom, BusinessPropertyDataTypeEnum.tDate, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 );
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_DateTo, BusinessPropertyDataTypeEnum.tDate, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 );
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Runtime_AggregateByEmployee, BusinessPropertyDataTypeEnum.tBoolean, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 );
 
             // Browsing this filter opens the employees group, so only personnel records can be
             // picked.
-            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_Personnel_ID, BusinessPropertyDataTypeEnum.Int64, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Auto, 0 ).BrowseGUID = Constants.Organization.Groups.Employees.Guid;
+            Properties.Add( Constants.Sales.Fields.SalesTarget.Filter_Personnel_ID, BusinessPropertyDataTypeEnum.tInteger, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0 ).BrowseGUID = Constants.Organization.Groups.Employees.Guid;
             
             // Runs after the runtime properties are added, and it only acts while ID is 0.
             SetDefaultValues();
@@ -282,7 +282,7 @@ namespace Nortavex.Business.ERP.SalesTargets
             {
                 // Host can be null before layout, for example when a value is set during creation,
                 // so the refresh is skipped then.
-                Host?.get_Control( Constants.Sales.Controls.SalesTargets.TreeGridBudgetCalculation ).RefreshData();
+                Host?[ Constants.Sales.Controls.SalesTargets.TreeGridBudgetCalculation ].RefreshData();
             }
         }
 
@@ -381,7 +381,7 @@ namespace Nortavex.Business.ERP.SalesTargets
             Properties[Constants.Sales.Fields.SalesTarget.SalesTarget_Name].ReadOnly = isStatusReadonly;
 
             // Budget calculation
-            var treeGrid = (TreeGrid)Host.get_Control( Constants.Sales.Controls.SalesTargets.TreeGridDetails );
+            var treeGrid = (TreeGrid)Host[ Constants.Sales.Controls.SalesTargets.TreeGridDetails ];
             // In-process gives an editable grid with actions disabled. Any other status gives a
             // read-only grid with actions enabled.
             treeGrid.ReadOnly = isStatusReadonly;

@@ -6,15 +6,15 @@ using OblaTec.BW2Browser.Database;
 using System;
 using System.Windows.Forms;
 using System.Data;
-using OblaTec.BW2Browser.Controls.TreeGrid;
+using static OblaTec.BW2Browser.Controls.TreeGrid;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Shared;
-using OblaTec.BW2Browser.Reporting;
 using OblaTec.BW2Browser.Infos;
 using System.Linq;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Nortavex.Business.Preview;
+using Control = OblaTec.BW2Browser.Forms.Control;
+using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 
 namespace Nortavex.Business.ERP.Warehouse
 {
@@ -50,16 +50,16 @@ namespace Nortavex.Business.ERP.Warehouse
             
             // The "---" entries place separators between the menu groups. The order of these calls
             // sets the order of the context menu.
-            AddMenuItemController("Release", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.Hidden);
+            AddMenuItemController("Release", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.None);
 
-            AddMenuItemController("ExpandSelection", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
+            AddMenuItemController("ExpandSelection", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
 
-            AddMenuItemController("AssignSupplier", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectDependsOnGridEditable);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
+            AddMenuItemController("AssignSupplier", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenuIfEnabled);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
 
-            AddMenuItemController("AssignWarehouse", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectDependsOnGridEditable);
+            AddMenuItemController("AssignWarehouse", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenuIfEnabled);
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)

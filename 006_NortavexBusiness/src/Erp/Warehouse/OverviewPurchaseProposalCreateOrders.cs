@@ -5,15 +5,14 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Database;
 using System;
 using System.Windows.Forms;
-using OblaTec.BW2Browser.Controls.TreeGrid;
+using static OblaTec.BW2Browser.Controls.TreeGrid;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Shared;
-using OblaTec.BW2Browser.Reporting;
 using OblaTec.BW2Browser.Infos;
 using System.Linq;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Nortavex.Business.Preview;
+using Control = OblaTec.BW2Browser.Forms.Control;
 
 namespace Nortavex.Business.ERP.Warehouse
 {
@@ -29,13 +28,13 @@ namespace Nortavex.Business.ERP.Warehouse
         {
             base.OnCreate();
 
-            AddMenuItemController("Editing", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.Hidden);
+            AddMenuItemController("Editing", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.None);
 
-            AddMenuItemController("ExpandSelection", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
-            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.Hidden);
+            AddMenuItemController("ExpandSelection", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
+            AddMenuItemController("---", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.None);
 
-            AddMenuItemController("CreateOrder", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ByFirstSelectedBusinessObjectIsEqualValue);
+            AddMenuItemController("CreateOrder", TreeGridName, "Custom", BusinessItem.MenuItemControllerType.ContextMenu);
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)
@@ -148,7 +147,7 @@ namespace Nortavex.Business.ERP.Warehouse
 
                                 orderline.SaveAndCloseToDBScript(dbs);
 
-                                var pvdi = order.OpenItem(t.GetValueAsInt64(ix, "ProductVariantDemandItem_ID"), BusinessItem.OpenStyle.NoCache);
+                                var pvdi = order.OpenItem(t.GetValueAsInt64(ix, "ProductVariantDemandItem_ID"), BusinessItem.OpenStyle.Normal);
                                 try
                                 {
                                     pvdi.Properties["ProductVariantDemandItem_Status_Dimension_ID"].ManagedValue = Constants.Warehouse.Dimensions.DemandStatusOrdered.Id;

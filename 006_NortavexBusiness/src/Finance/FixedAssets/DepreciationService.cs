@@ -11,9 +11,9 @@ using OblaTec.BW2Global;
 using Nortavex;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business;
-using Nortavex.Business.Constants.Finance;
-using Nortavex.Business.Constants.Finance.Dimensions;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance.Dimensions;
+using static Nortavex.Business.Constants.Sales;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
 using Objects = Nortavex.Business.Constants.Finance.Objects;
@@ -52,7 +52,7 @@ namespace Nortavex.Business.Finance.FixedAssets
             }
             // A module licence count of zero stops the run before any data is loaded or any
             // document is posted.
-            if (ClientLicenseChecker.Instance.GetMaxModuleCalsByModule(ClientLicenseChecker.ModNr.FixedAssetAccounting) == 0)
+            if (ClientLicenseChecker.Instance.GetMaxModuleCalsByModule(LicenseModuleNumbers.FixedAssetAccounting) == 0)
             {
                 throw new LocalizableException("FixedAssetAccountingNotLicensed", "Fixed asset accounting is not licensed");
             }

@@ -2,7 +2,8 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants;
+using Application = OblaTec.BW2Browser.Application;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.Service;
 
 namespace Nortavex.Business.Finance.FixedAssets

@@ -3,7 +3,7 @@ using OblaTec.BusinessSuite;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 using Nortavex.Business.Finance.GeneralLedger;
 using Nortavex.Diagnostics.Extensions;
 
@@ -41,7 +41,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = OblaTec.BW2Browser.LocalizableMessageTranslator.Translate(GetSuccessMessage()),
-                    Status = GeneralLedgerValidationStepStatus.Success,
+                    Status = GeneralLedgerValidationStepStatus.Ok,
                     ShowDetails = () => ShowDetails(validationData, parentBI)
                 };
             }
@@ -49,7 +49,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             return new GeneralLedgerValidationStepResult
             {
                 Message = OblaTec.BW2Browser.LocalizableMessageTranslator.Translate(GetErrorMessage()),
-                Status = GeneralLedgerValidationStepStatus.Failed,
+                Status = GeneralLedgerValidationStepStatus.Error,
                 ShowDetails = () => ShowDetails(validationData, parentBI)
             };
         }
@@ -71,7 +71,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             {
                 // Adds a column that HasDifferentBalance fills with the calculated balance, so the
                 // details view can show both amounts side by side.
-                validationData.Columns.Add(CalculatedBalanceAmountColumnName, DataTypeEnum.Decimal);
+                validationData.Columns.Add(CalculatedBalanceAmountColumnName, DataTypeEnum.tDecimal);
                 return validationData;
             }
         }
@@ -99,7 +99,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                     isError = false;
                 }
 
-                validationData.SetValue(i, validationData.Columns[CalculatedBalanceAmountColumnName].Index, calculatedAmount);
+                validationData.SetValue(i, validationData.Columns.get_Column(CalculatedBalanceAmountColumnName).Index, calculatedAmount);
             }
 
             return isError;

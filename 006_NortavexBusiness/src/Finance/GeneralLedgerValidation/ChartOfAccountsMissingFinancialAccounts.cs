@@ -10,7 +10,7 @@ using Nortavex;
 using Nortavex.Business.Finance.GeneralLedger;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business;
-using Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance;
 using System.Linq;
 using Control = OblaTec.BW2Browser.Forms.Control;
 
@@ -29,14 +29,14 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             base.OnCreate();
             // All period, company and chart values start at zero and are expected to be set by the
             // caller before the grid refreshes; the query uses them as they stand.
-            Properties.Add("Runtime_AccountChart_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_BalanceSheetSaldo", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_IncomeStatementSaldo", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_SaldoDifference", BusinessProperty.BusinessPropertyDataTypeEnum.Decimal, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_StartDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_EndDate", BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, PropertyInfo.ContentType.Default, 0);
-            Properties.Add("Runtime_CompanyID", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, PropertyInfo.ContentType.Default, 0);
+            Properties.Add("Runtime_AccountChart_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_BalanceSheetSaldo", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_IncomeStatementSaldo", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_SaldoDifference", BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_StartDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_EndDate", BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_CompanyID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             // The currency defaults to the base currency of the currency calculator, matching the
             // _BC sums taken from AmountCC.
             Properties["Runtime_Currency_ID"].Value = ContainerFactory.GetItem<ICurrencyCalculator>().BaseCurrency.Id;
@@ -46,7 +46,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         protected override void OnLayout()
         {
             base.OnLayout();
-            detailTreeGrid = (TreeGrid)Host.GetControl("TGMissingAccountsFromChartOfAccounts");
+            detailTreeGrid = (TreeGrid)Host["TGMissingAccountsFromChartOfAccounts"];
             // The difference compares magnitudes only, so a balance sheet saldo of -500 and an
             // income statement saldo of 300 give 200, whatever the signs.
             Properties["Runtime_SaldoDifference"].Value = Math.Abs(Properties["Runtime_BalanceSheetSaldo"].ValueAsDecimal) - Math.Abs(Properties["Runtime_IncomeStatementSaldo"].ValueAsDecimal);
@@ -116,7 +116,7 @@ WHERE
             AccountBalanceReportHelper accountBalanceReportHelper = new AccountBalanceReportHelper(Portal);
             // CalculateGroupedSaldo adds the report columns, including Report_Type and the
             // Balance_Total values, that the next steps read.
-            accountBalanceReportHelper.CalculateGroupedSaldo(missingAccountsTable, AccountBalanceReportType.ChartOfAccounts);
+            accountBalanceReportHelper.CalculateGroupedSaldo(missingAccountsTable, AccountBalanceReportType.None);
             // Rows of Report_Type 2 get their totals cleared, so total columns show values only on
             // the other rows.
             var notTotalRowsIds = missingAccountsTable.GetTableRows().Where(r => r.AsInt32("Report_Type") == 2).Select(r => r.AsInt64("FinancialAccount_ID")).ToList();
@@ -139,7 +139,7 @@ WHERE
             {
                 // Opens the chart whose ID is used in the query, so the user edits the same chart
                 // that was checked.
-                OpenItem(Properties["Runtime_AccountChart_Dimension_ID"].ValueAsInt64, Constants.Finance.Objects.ChartOfAccounts.Id, BusinessItem.OpenStyle.Default).Show();
+                OpenItem(Properties["Runtime_AccountChart_Dimension_ID"].ValueAsInt64, Constants.Finance.Objects.ChartOfAccounts.Id, BusinessItem.OpenStyle.Normal).Show();
                 return;
             }
         }

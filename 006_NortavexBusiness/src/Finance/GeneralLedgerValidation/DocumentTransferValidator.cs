@@ -5,7 +5,7 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
 using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 using Nortavex.Common;
 
 namespace Nortavex.Business.Finance.GeneralLedgerValidation
@@ -78,7 +78,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = LocalizableMessageTranslator.Translate(GetErrorMessage()),
-                    Status = GeneralLedgerValidationStepStatus.Warning,
+                    Status = GeneralLedgerValidationStepStatus.Error,
                     ShowDetails = () =>
                     {
                         var bi = parentBI.CreateItem(NotTransferredFinancialDocuments.Guid);
@@ -97,7 +97,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = LocalizableMessageTranslator.Translate(GetSuccessMessage()),
-                    Status = GeneralLedgerValidationStepStatus.Success
+                    Status = GeneralLedgerValidationStepStatus.Ok
                 };
             }
         }

@@ -10,7 +10,7 @@ using OblaTec.BW2Global;
 using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 using Nortavex.Business.Finance.GeneralLedger;
 using Nortavex.Common;
 
@@ -62,7 +62,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                         Message =
                             LocalizableMessageTranslator
                                 .Translate(GetMissingExchangeRateMessage(currencyId)),
-                        Status = GeneralLedgerValidationStepStatus.Warning
+                        Status = GeneralLedgerValidationStepStatus.Error
                     };
                 }
 
@@ -102,7 +102,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = LocalizableMessageTranslator.Translate(GetErrorMessage(erroredCurrencies)),
-                    Status = GeneralLedgerValidationStepStatus.Warning,
+                    Status = GeneralLedgerValidationStepStatus.Error,
                     ShowDetails = () => ShowDetails(detailTB, parentBI)
                 };
             }
@@ -110,7 +110,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             return new GeneralLedgerValidationStepResult
             {
                 Message = LocalizableMessageTranslator.Translate(GetSuccessMessage()),
-                Status = GeneralLedgerValidationStepStatus.Success
+                Status = GeneralLedgerValidationStepStatus.Ok
             };
         }
 
@@ -121,13 +121,13 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         private Table CreateDetailTable()
         {
             var tb = new Table();
-            tb.Columns.Add("FinancialAccount_Code", DataTypeEnum.String);
-            tb.Columns.Add("FinancialAccount_ID", DataTypeEnum.String);
-            tb.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.String);
-            tb.Columns.Add("FinancialAccount_Saldo", DataTypeEnum.Currency);
-            tb.Columns.Add("FinancialAccount_Saldo_BC", DataTypeEnum.Currency);
-            tb.Columns.Add("FinancialDocumentItem_CurrencyExchangeRate", DataTypeEnum.Currency);
-            tb.Columns.Add("FinancialAccount_CalculatedExchangeRate", DataTypeEnum.Currency);
+            tb.Columns.Add("FinancialAccount_Code", DataTypeEnum.tString);
+            tb.Columns.Add("FinancialAccount_ID", DataTypeEnum.tString);
+            tb.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.tString);
+            tb.Columns.Add("FinancialAccount_Saldo", DataTypeEnum.tDecimal);
+            tb.Columns.Add("FinancialAccount_Saldo_BC", DataTypeEnum.tDecimal);
+            tb.Columns.Add("FinancialDocumentItem_CurrencyExchangeRate", DataTypeEnum.tDecimal);
+            tb.Columns.Add("FinancialAccount_CalculatedExchangeRate", DataTypeEnum.tDecimal);
 
             return tb;
         }
@@ -230,7 +230,7 @@ ORDER BY fd.FinancialDocument_Number DESC";
             var reportHelper = new AccountBalanceReportHelper(portal);
             // This recalculates the grouped balances in place in results[0] before it is returned,
             // so the raw query sums must not be used after this line.
-            reportHelper.CalculateGroupedSaldo(results[0], AccountBalanceReportType.Report);
+            reportHelper.CalculateGroupedSaldo(results[0], AccountBalanceReportType.None);
             
             return (results[0], GetPostingExchangeRates(results[1]));
         }

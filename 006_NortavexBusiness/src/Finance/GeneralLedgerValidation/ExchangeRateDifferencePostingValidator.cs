@@ -7,7 +7,7 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance;
 using Nortavex.Business.Finance.GeneralLedger;
 using static Nortavex.Business.Constants.Finance.Dimensions;
 
@@ -52,7 +52,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             return new GeneralLedgerValidationStepResult()
             {
                 Message = LocalizableMessageTranslator.Translate(GetSuccessMessage()),
-                Status = GeneralLedgerValidationStepStatus.Success
+                Status = GeneralLedgerValidationStepStatus.Ok
             };
         }
 
@@ -136,7 +136,7 @@ AND ( FinancialAccount_Saldo_BC <> 0)"
 
             resultTable.Filters.Add(
                 resultTable.Columns[BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Report_Type].Index,
-                FilterOperator.Equal,
+                FilterOperator.equal,
                 AccountBalanceReportType.IncomeStatement);
             // Filter() applies the filter just added, so GetTableRows returns only the
             // income-statement rows.

@@ -4,7 +4,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance;
 using Nortavex.Business.Finance.GeneralLedger;
 using System;
 using System.Collections.Generic;
@@ -54,7 +54,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             AccountBalanceReportHelper reportHelper = new AccountBalanceReportHelper(portal);
             // Grouping must run before the loop, since it fills the FinancialAccount_Saldo values
             // that the loop reads for each row.
-            reportHelper.CalculateGroupedSaldo(balanceTable, AccountBalanceReportType.Balance);
+            reportHelper.CalculateGroupedSaldo(balanceTable, AccountBalanceReportType.BalanceSheet);
             
             List<(long financialAccountId, decimal saldo, long currencyId)> nonZeroBalances = new List<(long financialAccountId, decimal saldo, long currencyId)>();
             for(int i=0; i<balanceTable.RowCount; i++)
@@ -87,7 +87,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult() 
                 { 
                     Message = LocalizableMessageTranslator.Translate(GetSuccessMessage()),
-                    Status = GeneralLedgerValidationStepStatus.Success
+                    Status = GeneralLedgerValidationStepStatus.Ok
                 };
             }
         }
@@ -209,9 +209,9 @@ AND ({8})"
         private Table CreateDetailsTable(List<(long financialAccountId, decimal saldo, long currencyId)> nonZeroBalances)
         {
             Table tb = new Table();
-            tb.Columns.Add("FinancialAccount_ID", DataTypeEnum.Int64);
-            tb.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.Int64);
-            tb.Columns.Add("FinancialAccount_Saldo", DataTypeEnum.Decimal);
+            tb.Columns.Add("FinancialAccount_ID", DataTypeEnum.tLong);
+            tb.Columns.Add("FinancialAccount_Currency_ID", DataTypeEnum.tLong);
+            tb.Columns.Add("FinancialAccount_Saldo", DataTypeEnum.tDecimal);
             
             nonZeroBalances.ForEach(x => AddTableRow(tb, x));
             return tb;

@@ -10,7 +10,7 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using OblaTec.BusinessSuite;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Organization.Objects;
+using static Nortavex.Business.Constants.Organization.Objects;
 
 namespace Nortavex.Business.Finance.GeneralLedgerValidation
 {
@@ -43,13 +43,13 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         protected override void OnCreate()
         {
             base.OnCreate();
-            Properties.Add(StartDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.Date, isMofifiable: true);
-            Properties.Add(EndDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.Date, isMofifiable: true);
-            var companyId = Properties.Add(CompanyIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.Key,
+            Properties.Add(StartDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, isMofifiable: true);
+            Properties.Add(EndDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, isMofifiable: true);
+            var companyId = Properties.Add(CompanyIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tID,
                 isMofifiable: true);
             companyId.BrowseGUID = Company.Guid;
             companyId.UserValidationRuleSQL = "[{SQLTemplate.Company.WhereAllowROLE(ROLE=Financials)}]";
-            Properties.Add(ChartOfAccountIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.Key,
+            Properties.Add(ChartOfAccountIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tID,
                     isMofifiable: true)
                 .BrowseGUID = Constants.Finance.Objects.ChartOfAccounts.Guid;
         }
@@ -58,8 +58,8 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         {
             base.OnLayoutComplete();
 
-            validationStepsTreeGreed = Host.GetControl("TGValidationSteps") as TreeGrid;
-            validationResultTreeGreed = Host.GetControl("TGStepResult") as TreeGrid;
+            validationStepsTreeGreed = Host["TGValidationSteps"] as TreeGrid;
+            validationResultTreeGreed = Host["TGStepResult"] as TreeGrid;
             // The handler is attached before the settings are loaded, so the saved dates that
             // LoadUserSettings sets can trigger a refresh through OnPropertyChanged.
             validationStepsTreeGreed.DataRefreshed += StepsTreeGreed_DataRefreshed;
@@ -173,7 +173,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             UserSettings.SetValue(StartDateProperty, Properties[StartDateProperty].ValueAsDateTime);
             UserSettings.SetValue(EndDateProperty, Properties[EndDateProperty].ValueAsDateTime);
             var table = new Table();
-            table.Columns.Add("StepId", DataTypeEnum.String);
+            table.Columns.Add("StepId", DataTypeEnum.tString);
             var ids = validationStepsTreeGreed.GetSelectedIDs();
             for (int i = 0; i < ids.Length; i++)
             {

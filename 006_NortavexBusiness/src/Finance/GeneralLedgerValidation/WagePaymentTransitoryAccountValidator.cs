@@ -1,10 +1,9 @@
 using System;
 using OblaTec.BW2Browser;
 using Microsoft.VisualBasic;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
-using Nortavex.Business.Finance.GeneralLedgerValidation.Validation;
 
 namespace Nortavex.Business.Finance.GeneralLedgerValidation
 {
@@ -38,7 +37,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                 return new GeneralLedgerValidationStepResult
                 {
                     Message = LocalizableMessageTranslator.Translate(GetErrorMessage()),
-                    Status = GeneralLedgerValidationStepStatus.Failed,
+                    Status = GeneralLedgerValidationStepStatus.Error,
                     ShowDetails = () =>
                     {
                         var item = parentBI.CreateTypedItem<ValidationResultGridView>(Nortavex.Business.Constants.Finance.Objects.SystemAccountWithNotEmptyBalance.Guid, false);

@@ -4,7 +4,7 @@ using System.Diagnostics;
 using System.Linq;
 using System.Text;
 using OblaTec.BW2Browser;
-using Nortavex.Business.Constants.Finance;
+using static Nortavex.Business.Constants.Finance;
 using Nortavex.Business.Finance.Messages;
 using Nortavex.Utils;
 using Nortavex.Business.Common;
@@ -366,22 +366,22 @@ namespace Nortavex.Business.Finance.PaymentOrders
         /// </summary>
         private PaymentMethodType ConvertToPaymentMethodType(long paymentMethodId)
         {
-            if (paymentMethodId == Dimensions.PaymentModeIban.Id)
+            if (paymentMethodId == Constants.Finance.Dimensions.PaymentModeIban.Id)
             {
                 return PaymentMethodType.Iban;
             }
 
-            if (paymentMethodId == Dimensions.PaymentModeSepa.Id)
+            if (paymentMethodId == Constants.Finance.Dimensions.PaymentModeSepa.Id)
             {
                 return PaymentMethodType.Sepa;
             }
 
-            if (paymentMethodId == Dimensions.PaymentModeForeign.Id)
+            if (paymentMethodId == Constants.Finance.Dimensions.PaymentModeForeign.Id)
             {
                 return PaymentMethodType.ForeignIban;
             }
 
-            if (paymentMethodId == Dimensions.PaymentModeQR.Id)
+            if (paymentMethodId == Constants.Finance.Dimensions.PaymentModeQR.Id)
             {
                 return PaymentMethodType.SwissPaymentSlip;
             }

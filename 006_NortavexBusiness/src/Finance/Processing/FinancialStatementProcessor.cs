@@ -1,5 +1,4 @@
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Finance;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Business.Finance.Processing.Builders;
 using Nortavex.Business.Finance.Processing.CommandHandlers;
@@ -30,12 +29,12 @@ namespace Nortavex.Business.Finance.Processing
             var result = new FinancialStatementProcessingResult(statementUniqueId);
             // Only rows still in Imported status are handled, so rerunning on a statement skips
             // rows already processed.
-            var rows = Loader.LoadStatementRows(statementUniqueId.Id).Where(i => i.Status == FinancialStatementItemStatus.Imported).ToList();
+            var rows = Loader.LoadStatementRows(statementUniqueId.Id).Where(i => i.Status == FinancialStatementItemStatus.Open).ToList();
 
             if (rows.Any())
             {
                 var statementText = Nortavex.ContainerFactory.GetItem<IBusinessItemTextService>()
-                    .GetText(statementUniqueId.Id, ItemCacheFormat.Full);
+                    .GetText(statementUniqueId.Id, ItemCacheFormat.Long);
                 var processor = new AutomaticProcessor(Portal);
 
                 var progress = 0;

@@ -1,7 +1,5 @@
-using BW2Client.Managers;
 using OblaTec.BW2Browser;
-using Nortavex.Business.Constants;
-using Nortavex.Business.Extensions;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.Finance.CashManagement;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Finance.Processing.Structures;
@@ -530,9 +528,9 @@ AND {20}",
 
             // These three statuses are the open ones, the same set that
             // GetUnconfirmedPaymentOrderLineIds treats as unconfirmed.
-            var statuses = items.Where(i => i.Status == PaymentOrderItemStatus.DispatchPlanned
-                || i.Status == PaymentOrderItemStatus.Created
-                || i.Status == PaymentOrderItemStatus.Submitted).ToList();
+            var statuses = items.Where(i => i.Status == PaymentOrderItemStatus.Processing
+                || i.Status == PaymentOrderItemStatus.Processing
+                || i.Status == PaymentOrderItemStatus.Processing).ToList();
 
             // More than one open item for the same document is an error, not a choice, because the
             // caller could not tell which payment the bank booked.
@@ -621,9 +619,9 @@ AND {20}",
         {
             var statuses = new List<PaymentOrderItemStatus>()
             {
-                PaymentOrderItemStatus.DispatchPlanned,
-                PaymentOrderItemStatus.Created,
-                PaymentOrderItemStatus.Submitted
+                PaymentOrderItemStatus.Processing,
+                PaymentOrderItemStatus.Processing,
+                PaymentOrderItemStatus.Processing
             };
             return GetPaymentOrderLineIdsWithStatus(paymentOrderId, statuses);
         }
@@ -635,8 +633,8 @@ AND {20}",
         {
             var statuses = new List<PaymentOrderItemStatus>()
             {
-                PaymentOrderItemStatus.Accepted,
-                PaymentOrderItemStatus.ConsumedArchived
+                PaymentOrderItemStatus.SuccessfulAndConfirmed,
+                PaymentOrderItemStatus.SuccessfulAndConfirmed
             };
             return GetPaymentOrderLineIdsWithStatus(paymentOrderId, statuses);
         }
@@ -1026,7 +1024,7 @@ WHERE FinancialStatement_ID = {0}", statementId.Id);
         /// Stored values of the statement item credit or debit column; only Credit is compared,
         /// every other value is treated as debit.
         /// </summary>
-        private enum FinancialStatementCreditDebitCode : byte
+        internal enum FinancialStatementCreditDebitCode : byte
         {
             Credit = 0,
             Debit = 1

@@ -140,7 +140,7 @@ namespace Nortavex.Business.Finance.StatusReport
             }
 
             var link = new BusinessItemLink(paymentOrderId, null);
-            var text = businessItemTextService.GetText(paymentOrderId.Id, OblaTec.BW2Browser.ItemCacheFormat.Embossed);
+            var text = businessItemTextService.GetText(paymentOrderId.Id, OblaTec.BW2Browser.ItemCacheFormat.Medium);
 
             // The {type:medium} placeholder is filled from the Boid below and names the item type;
             // link and text are joined into the raw template string as they are.
@@ -154,7 +154,7 @@ namespace Nortavex.Business.Finance.StatusReport
         {
             // Failures are always shown in red with the command type name, whatever the map says
             // for that type.
-            if(commandResult.Status == Processing.CommandHandlers.CommandStatus.Failed)
+            if(commandResult.Status == Processing.CommandHandlers.CommandStatus.Fail)
             {
                 var m = new LocalizableMessage(null, "<color=red>Failed [{command}]: [{message}]</color>");
                 m.SetString("command", commandResult.Command.GetType().Name);

@@ -5,7 +5,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
 
@@ -67,7 +67,7 @@ WHERE
             catch (BW2CancelledException)
             {
                 this.Portal.Trace.Log("Job has been cancelled", this);
-                this.Status = ResultCode.cancelled;
+                this.Status = ResultCode.Interrupted;
             }
             catch (Exception exception)
             {

@@ -5,9 +5,10 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.Business.Common;
-using Nortavex.Business.Constants.CustomerServices;
+using static Nortavex.Business.Constants.CustomerServices;
 using Nortavex.Business.CustomerServices.Scheduling;
 using Nortavex.Diagnostics;
+using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Business.Job.CustomerServices
 {
@@ -103,7 +104,7 @@ namespace Nortavex.Business.Job.CustomerServices
          }
          catch (BW2JobCancelledException)
          {
-            this.Status = ResultCode.Cancelled;
+            this.Status = ResultCode.Interrupted;
          }
          catch (Exception ex)
          {
@@ -117,7 +118,7 @@ namespace Nortavex.Business.Job.CustomerServices
          finally
          {
             // A cancelled job is not rescheduled. Every other outcome, including errors, is.
-            if (this.Status != ResultCode.Cancelled)
+            if (this.Status != ResultCode.Interrupted)
             {
                this.RescheduleByConfiguration();
             }

@@ -5,6 +5,7 @@ using System.Linq;
 using OblaTec.BW2Browser.JobEngine;
 using Nortavex.Business.Location;
 using Nortavex.Diagnostics;
+using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Job.GeoCoding
@@ -80,7 +81,7 @@ namespace Nortavex.Business.Job.GeoCoding
                dbScript.AutomaticCacheUpdate = false;
                foreach (var address in addresses.Take(batch))
                {
-                  geocodingService.EnqueueGeocodingRequest(dbScript, address, GeocodingServicePriority.Background);
+                  geocodingService.EnqueueGeocodingRequest(dbScript, address, GeocodingServicePriority.Migration);
                }
 
                dbScript.Execute();

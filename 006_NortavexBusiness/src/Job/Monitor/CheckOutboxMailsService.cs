@@ -9,7 +9,7 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Job.Monitor
@@ -76,7 +76,7 @@ AND Activity_DatePendingSend < DATEADD(MINUTE, {UnsentEmailValidationTimeoutMinu
                 {
                     try
                     {
-                        mail = (Email) portal.OpenItem(id, BusinessItem.OpenStyle.OnlyDB);
+                        mail = (Email) portal.OpenItem(id, BusinessItem.OpenStyle.Normal);
                         // The icon dimension is checked again after opening because the mail may
                         // have left the outbox since the query ran. Such mails are skipped without
                         // being modified.

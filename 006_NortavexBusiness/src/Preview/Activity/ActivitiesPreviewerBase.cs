@@ -6,17 +6,15 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Application;
+using static OblaTec.BW2Browser.Application;
 
 using Nortavex.Controls.ListOfItems.Grid;
 using Nortavex.Controls.Preview.Activity;
 using Nortavex.ObjectModel;
 using Nortavex.Previews;
 using Nortavex.Previews.Models;
-using Nortavex.Previews.Models.ListOfItems;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Nortavex.Previews.Previewer.Template;
 using Nortavex.Utils;
 
 namespace Nortavex.Business.Preview.Activity

@@ -9,8 +9,7 @@ using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Utils;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BusinessObjects.BusinessItem;
-using OblaTec.BW2Browser.ItemClasses;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 using OblaTec.BusinessSuite.Financials.FinancialStatements;
 
 namespace Nortavex.Business.Preview.Finance

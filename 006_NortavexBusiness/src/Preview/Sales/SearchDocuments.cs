@@ -6,9 +6,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
-using OblaTec.BusinessSuite.IEShopImport;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Shared.Security;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 
 namespace Nortavex.Business.Preview.Sales
@@ -28,7 +26,7 @@ namespace Nortavex.Business.Preview.Sales
          // command.
          if (Portal.User.IsInRole(Constants.Security.Roles.ECommerce.Guid))
          {
-            Menus.Add(ImportFromEShop, "ImportFromWebShop", "LogProductsShop", string.Empty).SetProperty(MenuItem.CustomData.RibbonProperties, "group=eshop;groupText=eShop");
+            Menus.Add(ImportFromEShop, "ImportFromWebShop", "LogProductsShop", string.Empty).SetProperty(MenuItem.PROPERTIES_KEY, "group=eshop;groupText=eShop");
          }
       }
 
@@ -46,7 +44,7 @@ namespace Nortavex.Business.Preview.Sales
          this.ExecuteAsBackgroundProcess<IInteractive>(new BackgroundProcessSettings
          {
             Title = "SalesDocuments",
-            KeepOpenOptions = BackgroundProcessKeepOpenOptions.AllPages,
+            KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompleted,
             IsAutoDispose = true,
             IsAllowCancel = false
          }, ImportShopSalesDocuments);
@@ -77,7 +75,7 @@ namespace Nortavex.Business.Preview.Sales
                message.SetDecimal("totalAmountDifference", e.TotalAmountDifference);
                var result = interactive.Ask(new AskInformationInfo<YesNoCancelResult>
                {
-                  Message = message.Translate()
+                  Message = LocalizableMessageTranslator.Translate(message)
                });
 
                // Cancel leaves the flag false, so the next difference asks again. No aborts the
@@ -99,7 +97,7 @@ namespace Nortavex.Business.Preview.Sales
             message.SetString("message", e.Message);
             if (interactive.Ask(new AskInformationInfo<YesNoResult>
             {
-               Message = message.Translate()
+               Message = LocalizableMessageTranslator.Translate(message)
             }) == YesNoResult.Yes)
             {
                // Only Yes skips the order. On No, Skip stays false and the import service decides

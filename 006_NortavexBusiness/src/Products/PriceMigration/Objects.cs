@@ -1,7 +1,5 @@
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Global.Interfaces;
-using OblaTec.Global;
 
 namespace Nortavex.Business.Products.PriceMigration
 {
@@ -124,7 +122,7 @@ namespace Nortavex.Business.Products.PriceMigration
                     dbs.AddCommitAllTransactionsOnExecute();
 
                     // Opened writeable because the sales fields are cleared and saved back.
-                    biProductVariant = portal.OpenItem(productVariantId, BusinessItem.OpenStyle.OpenWriteable);
+                    biProductVariant = portal.OpenItem(productVariantId, BusinessItem.OpenStyle.OpenForWrite);
                     SalesPrice salesPrice = loader.LoadSalesPrice(biProductVariant);
 
                     if (!salesPrice.Empty)
@@ -165,7 +163,7 @@ namespace Nortavex.Business.Products.PriceMigration
                     dbs.AddBeginTransaction();
                     dbs.AddCommitAllTransactionsOnExecute();
 
-                    biProductVariant = portal.OpenItem(productVariantId, BusinessItem.OpenStyle.OpenWriteable);
+                    biProductVariant = portal.OpenItem(productVariantId, BusinessItem.OpenStyle.OpenForWrite);
                     PurchasePrice purchasePrice = loader.LoadPurchasePrice(biProductVariant);
 
                     if (!purchasePrice.Empty)

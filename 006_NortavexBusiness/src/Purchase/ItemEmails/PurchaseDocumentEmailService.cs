@@ -4,9 +4,9 @@ using System.Globalization;
 using System.Threading.Tasks;
 using Nortavex.Business.CRM.Activity;
 using Nortavex.Business.CRM.Documents;
-using Nortavex.Business.Constants.Accounts;
-using Nortavex.Business.Constants.Organization;
-using Nortavex.Business.Constants.Purchase;
+using static Nortavex.Business.Constants.Accounts;
+using static Nortavex.Business.Constants.Organization;
+using static Nortavex.Business.Constants.Purchase;
 using Nortavex.Business.Common;
 using Nortavex.Business.Common.ItemEmails;
 using Nortavex.Business.Common.HtmlTemplates;
@@ -41,13 +41,13 @@ namespace Nortavex.Business.Purchase.ItemEmails
         }
         public override bool IsApplicable(ItemUniqueId itemUniqueId)
         {
-            return Groups.Documents.IsMember(itemUniqueId.Boid);
+            return Constants.Purchase.Groups.Documents.IsMember(itemUniqueId.Boid);
         }
 
         protected override string GetRequestTemplateName(BusinessItemEmailType messageType)
         {
             /// We could always deliver via email attachment
-            if (messageType == BusinessItemEmailType.WeblinkOrDocument)
+            if (messageType == BusinessItemEmailType.WebLink)
             {
                 throw new NotImplementedException("Purchase documents do not support web links");
             }
@@ -132,7 +132,7 @@ namespace Nortavex.Business.Purchase.ItemEmails
         /// </summary>
         protected override Email AttachReports(DocumentBase item, Email email, BusinessItemEmailType emailType)
         {
-            if (emailType == BusinessItemEmailType.WeblinkOrDocument)
+            if (emailType == BusinessItemEmailType.WebLink)
             {
                 return email;
             }
@@ -149,7 +149,7 @@ namespace Nortavex.Business.Purchase.ItemEmails
                 script.Execute();
             }
 
-            return portal.OpenTypedItem<Email>(email.UniqueId, BusinessItem.OpenStyle.OpenForEditing);
+            return portal.OpenTypedItem<Email>(email.UniqueId, BusinessItem.OpenStyle.OpenForWrite);
         }
 
         /// <summary>

@@ -6,16 +6,11 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
-using OblaTec.BusinessSuite.Sales.Contract;
 using OblaTec.BusinessSuite.Sales.Documents;
-using OblaTec.BW2Browser.Events;
-using OblaTec.BW2Browser.Exceptions;
-using OblaTec.BW2Browser.Statistics;
-using OblaTec.GUIRemote.Types;
 using Microsoft.VisualBasic;
 using Nortavex;
 using Nortavex.Business;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.Sales.Contracts
@@ -34,7 +29,7 @@ namespace Nortavex.Business.Sales.Contracts
         ///     Generates collective invoices for several contracts.
         /// </summary>
         /// <param name="aci">the action caller info.</param>
-        [CallableAction(CallableActionMode.MultiItemsAllowed)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void GenerateCollectiveInvoices(ActionCallerInfo aci)
         {
             var gw = new ContractInvoiceGenerationWizard(aci.GetCallingBusinessItem());
@@ -42,7 +37,7 @@ namespace Nortavex.Business.Sales.Contracts
                 new ContractCollectiveInvoiceGenerator(aci.GetCallingBusinessItem().Portal));
         }
 
-        [CallableAction(CallableActionMode.MultiItemsAllowed)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void ChangeCurrency(ActionCallerInfo aci)
         {
             // With no selected contracts there is nothing to change.
@@ -60,7 +55,7 @@ namespace Nortavex.Business.Sales.Contracts
             var oldCompany = data.GetValueAsInt64(0, "SalesDocument_Company_ID");
             var oldCurrency = data.GetValueAsInt64(0, "SalesDocument_Currency_ID");
 
-            var mbb = MessageBoxButton.Undefined;
+            var mbb = MessageBoxButton.OK;
 
             var newCurrency = callerItem.Browse(Constants.Finance.Objects.Currency.Guid, oldCurrency, "", "", ref mbb);
 
@@ -133,7 +128,7 @@ namespace Nortavex.Business.Sales.Contracts
             }
         }
 
-        [CallableAction(CallableActionMode.MultiItemsAllowed)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void ConvertToVersionedContracts(ActionCallerInfo aci)
         {
             // When invoked from an open contract only that contract is converted, even if several

@@ -7,11 +7,10 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Sales.Documents;
 using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
-using OblaTec.BusinessSuite.SalesPurchaseBase.Documents.Conversion;
 using OblaTec.BW2Browser.Database;
 using static OblaTec.BW2Browser.Portal;
-using Nortavex.Business.Constants;
-using Nortavex.Business.Constants.Sales.Dimensions;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.Sales.Dimensions;
 using DocumentBase = OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase;
 
 namespace Nortavex.Business.Sales.Contracts
@@ -110,7 +109,7 @@ AND Taxcode_Active <> 1";
                 // Only memo fields get their period placeholders replaced; other text types keep
                 // their values.
                 if (businessProperty.DataType ==
-                    BusinessProperty.BusinessPropertyDataTypeEnum.BusinessPropertyDataTypeMemo)
+                    BusinessProperty.BusinessPropertyDataTypeEnum.tString)
                 {
                     businessProperty.ManagedValue = this.replacementService.ReplaceAboPeriodPlaceholders(businessProperty.ValueAsString);
                 }

@@ -9,10 +9,9 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
-using Nortavex.Business.Constants.Sales.Dimensions;
-using Nortavex.Business.Constants.Sales.Objects;
-using Nortavex.Data.ContractVersion;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.Sales.Dimensions;
+using static Nortavex.Business.Constants.Sales.Objects;
 
 namespace Nortavex.Business.Sales.Contracts
 {
@@ -110,7 +109,7 @@ namespace Nortavex.Business.Sales.Contracts
                 || property.Name.StartsWith("Item_", StringComparison.InvariantCultureIgnoreCase)
                 //  Dit is een dynamisch VelditemName veld, deze is niet nodig...
                 || property.AddedByCode
-                || property.AutoNumberType != PropertyInfo.AutoNumberType.None
+                || property.AutoNumberType != PropertyInfo.AutoNumberType.No
                 || property.IsManaged)
             {
                 return false;
@@ -222,7 +221,7 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ItemID}";
             var contract = (VersionedContract) this.Portal.OpenItem(
                 PropertyContractId.ValueAsInt64,
                 Constants.Sales.Objects.VersionedContract.Id,
-                BusinessItem.OpenStyle.OpenStyleNormal);
+                BusinessItem.OpenStyle.Normal);
 
             // The contract is always closed, even when the period update or save fails.
             try

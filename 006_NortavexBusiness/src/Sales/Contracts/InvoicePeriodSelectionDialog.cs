@@ -6,7 +6,6 @@ using OblaTec.BW2Browser.Tools;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Nortavex.Business.General;
 
 #endregion Using Directives
 
@@ -86,7 +85,7 @@ namespace Nortavex.Business.Sales.Contracts
 
             // Boolean property used as the editor for the tick-box column; its value is only
             // meaningful while a cell is being edited.
-            Properties.Add(EditIsSelectedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true);
+            Properties.Add(EditIsSelectedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true);
         }
 
         protected override void OnLayout()
@@ -95,7 +94,7 @@ namespace Nortavex.Business.Sales.Contracts
 
             // If the layout has no grid with this name, the table is never filled and nothing can
             // be selected.
-            InvoiceTreeGrid = Host.GetControl(TreeGridName) as TreeGrid;
+            InvoiceTreeGrid = Host[TreeGridName] as TreeGrid;
 
             if (InvoiceTreeGrid != null)
             {

@@ -16,10 +16,9 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business;
-using Nortavex.Business.Constants.CustomerServices;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.CustomerServices;
+using static Nortavex.Business.Constants.Sales;
 using Nortavex.Business.CustomerServices.Rental;
-using Nortavex.Controls.RsTimePicker;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
 
@@ -665,7 +664,7 @@ WHERE Account_ID = {0}",
 			return Portal.GetTableNoCacheUpdate(sql).GetValueAsBoolean(0, "Account_Rent_NoProvisionFee");
 		}
 
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void SetRentalNoteEditStatusReleased()
 		{
 			if(Save())
@@ -678,14 +677,14 @@ WHERE Account_ID = {0}",
 		/// RentOutDate is stamped with the current time before SetNextRentalStatus saves, so the
 		/// actual start time is persisted together with the status change.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void StartRent()
 		{
 			RentOutDate = DateTime.Now;
 			SetNextRentalStatus(Nortavex.Business.Constants.Sales.Dimensions.RentalStatusInRent.Id);
 		}
 
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void FinishRent()
 		{
 			// Refuses to finish while sub-rental notes exist within this note's actual rental
@@ -704,7 +703,7 @@ WHERE Account_ID = {0}",
 		/// rental object's last state is the RentingIn state that this note created. That state is
 		/// deleted in the same transaction that resets the note status.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void UndoFinishRent()
 		{
 			if(!Save())
@@ -929,7 +928,7 @@ WHERE Account_ID = {0}",
 
 				foreach(var timePickerName in timePickerNames)
 				{
-					var timePicker = Host.Control(timePickerName) as NeoTimePicker;
+					var timePicker = Host[timePickerName] as NeoTimePicker;
 
 					if(timePicker != null)
 					{
@@ -1267,7 +1266,7 @@ WHERE RentalDocument_ID = {0}",
 		/// NotRented notes cannot be invoiced. While in rent, quantities are corrected to the
 		/// partial amounts due so far. A finished note transfers its full items.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void ProcessToInvoice()
 		{
 			if(RentalStatusId == Nortavex.Business.Constants.Sales.Dimensions.RentalStatusNotRented.Id)
@@ -1398,7 +1397,7 @@ WHERE RentalDocument_ID = {0}",
 
 			IReadOnlyList<RentalInvoicingItem> invoicingItems = invoicingStrategy.GetInvoiceItems();
 
-			Properties["RentalDocument_Quantity"].Value = (invoicingItems.SingleOrDefault(x => x.ItemType == RentalInvoicingItem.ItemTypeFlags.PerTimeUnit))?.Quantity ?? decimal.Zero;
+			Properties["RentalDocument_Quantity"].Value = (invoicingItems.SingleOrDefault(x => x.ItemType == RentalInvoicingItemTypes.Rent))?.Quantity ?? decimal.Zero;
 		}
 
 		/// <summary>
@@ -1420,7 +1419,7 @@ WHERE RentalDocument_ID = {0}",
 			List<RentalNoteItem> newRentalNoteItemsWithId = newRentalNoteItems.Where(x => x.Id != 0).ToList();
 			List<RentalNoteItem> rentalNoteItemsToDelete = rentalNoteItems
 				.Where(x => !newRentalNoteItems.Any(y => y.ProductVariantId == x.ProductVariantId))
-				.Where(x => ToInvoicingItem(x).ItemType != RentalInvoicingItem.ItemTypeFlags.Invalid)
+				.Where(x => ToInvoicingItem(x).ItemType != RentalInvoicingItemTypes.None)
 				.ToList();
 
 			if(newRentalNoteItemsWithoutId.Any())
@@ -1603,12 +1602,12 @@ ID);
 
 			switch(item.ItemType)
 			{
-				case RentalInvoicingItem.ItemTypeFlags.PerTimeUnit:
+				case RentalInvoicingItemTypes.Rent:
 					rentalNoteItem.ProductId = ProductId;
 					rentalNoteItem.ProductVariantId = ProductVariantId;
 					break;
 
-				case RentalInvoicingItem.ItemTypeFlags.Provision:
+				case RentalInvoicingItemTypes.Provision:
 					rentalNoteItem.ProductId = ProvisionProductId;
 					rentalNoteItem.ProductVariantId = ProvisionProductVariantId;
 					if(!rentalNoteItem.Price.HasValue)
@@ -1628,17 +1627,17 @@ ID);
 					}
 					break;
 
-				case RentalInvoicingItem.ItemTypeFlags.Transport:
+				case RentalInvoicingItemTypes.Transportation:
 					rentalNoteItem.ProductId = TransportProductId;
 					rentalNoteItem.ProductVariantId = TransportProductVariantId;
 					break;
 
-				case RentalInvoicingItem.ItemTypeFlags.TransportFlatRate:
+				case RentalInvoicingItemTypes.TransportationFlatRate:
 					rentalNoteItem.ProductId = TransportFlatRateProductId;
 					rentalNoteItem.ProductVariantId = TransportFlatRateProductVariantId;
 					break;
 
-				case RentalInvoicingItem.ItemTypeFlags.Fuel:
+				case RentalInvoicingItemTypes.FuelRefill:
 					rentalNoteItem.ProductId = FuelProductId;
 					rentalNoteItem.ProductVariantId = FuelProductVariantId;
 					break;
@@ -1655,7 +1654,7 @@ ID);
 			{
 				var invoicingItem = ToInvoicingItem(rentalNoteItem);
 
-				if(invoicingItem.ItemType != RentalInvoicingItem.ItemTypeFlags.Invalid)
+				if(invoicingItem.ItemType != RentalInvoicingItemTypes.None)
 					invoicingItems.Add(invoicingItem);
 			}
 
@@ -1673,23 +1672,23 @@ ID);
 
 			if(item.ProductVariantId == ProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.PerTimeUnit;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.Rent;
 			}
 			else if(item.ProductVariantId == ProvisionProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.Provision;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.Provision;
 			}
 			else if(item.ProductVariantId == TransportProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.Transport;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.Transportation;
 			}
 			else if(item.ProductVariantId == TransportFlatRateProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.TransportFlatRate;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.TransportationFlatRate;
 			}
 			else if(item.ProductVariantId == FuelProductVariantId)
 			{
-				invoicingItem.ItemType = RentalInvoicingItem.ItemTypeFlags.Fuel;
+				invoicingItem.ItemType = RentalInvoicingItemTypes.FuelRefill;
 			}
 
 			invoicingItem.Quantity = item.Quantity;
@@ -1791,7 +1790,7 @@ ID);
 		/// A finished rent captures the return signature into its own field with a report preview.
 		/// Other statuses use the standard capture.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void CaptureRentalNoteSignature()
 		{
 			if(RentalStatusId == Nortavex.Business.Constants.Sales.Dimensions.RentalStatusRentFinished.Id)
@@ -1810,7 +1809,7 @@ ID);
 		/// team in one transaction. The request is reopened by GUID afterwards because the saved
 		/// copy has been closed.
 		/// </summary>
-		[CallableAction(CallableActionMode.Manual)]
+		[CallableAction(CallableActionMode.None)]
 		public void CreateRepairServiceOrder()
 		{
 			var repairServiceOrderTeamId = Nortavex.Business.Constants.CustomerServices.Registry.RentalRepairServiceOrderTeam.ValueId;

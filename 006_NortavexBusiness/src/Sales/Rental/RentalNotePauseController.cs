@@ -1,42 +1,20 @@
 using System;
 using System.Runtime.CompilerServices;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.Attributes;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Cache;
-using OblaTec.BW2Browser.Configuration;
+using static OblaTec.BW2Browser.Cache;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.DataTypes;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.JobEngine;
-using OblaTec.BW2Browser.Logging;
-using OblaTec.BW2Browser.Server;
 using OblaTec.BusinessSuite;
-using OblaTec.BusinessSuite.Enums;
 using Nortavex;
 using Nortavex.Business;
-using Nortavex.Business.Constants;
-using Nortavex.Business.Constants.CustomerServices.Dimensions;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.CustomerServices.Dimensions;
 using Nortavex.Business.CustomerServices;
-using Nortavex.Business.CustomerServices.ArticleCheque;
-using Nortavex.Business.CustomerServices.Courier;
-using Nortavex.Business.CustomerServices.Doorman;
-using Nortavex.Business.CustomerServices.Electronics;
-using Nortavex.Business.CustomerServices.FixedPrice;
-using Nortavex.Business.CustomerServices.Forms;
-using Nortavex.Business.CustomerServices.Jobs;
-using Nortavex.Business.CustomerServices.Magnetic;
 using Nortavex.Business.CustomerServices.Rental;
-using Nortavex.Business.CustomerServices.Reporting;
-using Nortavex.Business.CustomerServices.Sales;
-using Nortavex.Business.CustomerServices.Service;
-using Nortavex.Business.CustomerServices.Services.Tasks;
-using Nortavex.Business.CustomerServices.Writeoff;
-using Nortavex.Business.CustomerWeb.PostalPackage.PickupPoint;
-using Nortavex.Extensions;
 using Nortavex.Diagnostics.Extensions;
-using Nortavex.Shared.Windows.BW2Browser;
 using CustomerServiceObjects = Nortavex.Business.Constants.CustomerServices.Objects;
 
 namespace Nortavex.Business.Sales.Rental
@@ -85,7 +63,7 @@ namespace Nortavex.Business.Sales.Rental
                         // The current lock is released so the note can be reopened with a locking
                         // open style. The change is then written through that fresh copy.
                         rentalNote.Unlock();
-                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.LockingItem);
+                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             var pauseUpdate = new RentalNotePauseUpdater(item);
@@ -122,7 +100,7 @@ namespace Nortavex.Business.Sales.Rental
 
                         rentalNote.Unlock();
 
-                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.LockingItem);
+                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             var pauseUpdate = new RentalNotePauseUpdater(item);
@@ -155,7 +133,7 @@ namespace Nortavex.Business.Sales.Rental
                     dateEnd.RentalInterval = rentalNote.RentalInterval;
                     // Opened read-only only to prefill the dialog, and closed before the dialog is
                     // shown.
-                    var pause = rentalNote.OpenTypedItem<RentalPause>(selectedPauseId, CustomerServiceObjects.RentalPause.Id, BusinessItem.OpenStyle.ReadOnly);
+                    var pause = rentalNote.OpenTypedItem<RentalPause>(selectedPauseId, CustomerServiceObjects.RentalPause.Id, BusinessItem.OpenStyle.OpenReadOnly);
                     try
                     {
                         dateEnd.Properties["Runtime_DateStart"].Value = pause.StartDate;
@@ -170,7 +148,7 @@ namespace Nortavex.Business.Sales.Rental
                     {
                         rentalNote.Unlock();
 
-                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.LockingItem);
+                        var item = rentalNote.Portal.OpenTypedItem<RentalNote>(rentalNote.ID, CustomerServiceObjects.RentalNote.Id, BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             var pauseUpdate = new RentalNotePauseUpdater(item);

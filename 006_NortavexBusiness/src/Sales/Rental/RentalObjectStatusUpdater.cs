@@ -5,9 +5,9 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BusinessSuite;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
-using Nortavex.Business.Constants.CustomerServices.Dimensions;
-using Nortavex.Business.Constants.Sales.Dimensions;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.CustomerServices.Dimensions;
+using static Nortavex.Business.Constants.Sales.Dimensions;
 using Nortavex.Business.CustomerServices.Rental;
 using Nortavex.Business.Sales;
 using Nortavex.Diagnostics.Extensions;
@@ -63,7 +63,7 @@ AND NOT EXISTS (
             // still processed.
             foreach (var rentalObject in rentalObjectsToUpdate)
             {
-                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.LockingItem);
+                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     item.SetStatusOnPauseStart();
@@ -103,7 +103,7 @@ AND NOT EXISTS (
             // Uses the same per-object failure handling as the start pass.
             foreach (var rentalObject in rentalObjectsToUpdate)
             {
-                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.LockingItem);
+                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     item.SetStatusOnPauseEnd();

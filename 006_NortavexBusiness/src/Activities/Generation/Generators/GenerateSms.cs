@@ -1,7 +1,6 @@
 using System;
 using System.Linq;
 using OblaTec.BusinessSuite.Activities;
-using OblaTec.BusinessSuite.Activities.Common;
 using OblaTec.BW2Browser.Database;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Activities.Generation.Common;
@@ -79,7 +78,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
             {
                 // The salutation is built from the account and contact of the generation state, in
                 // the template language.
-                string salutation = biSms.GetLetterSalutation(generationState.AccountId, generationState.AccountContactId, true, Nortavex.Business.Common.SalutationType.Normal, template.LanguageID);
+                string salutation = biSms.GetLetterSalutation(generationState.AccountId, generationState.AccountContactId, true, Nortavex.Business.Common.SalutationType.Email, template.LanguageID);
 
                 text = text.Replace(salutationVariable, salutation);
             }

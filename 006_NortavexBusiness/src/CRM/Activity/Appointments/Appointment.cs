@@ -3,10 +3,8 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Extensions;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.ProcessContracts;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Activities;
 using OblaTec.BusinessSuite.Common;
@@ -18,9 +16,9 @@ using Nortavex.Business.CRM.Activity.Appointments.AttendeeEvents;
 using Nortavex.Business.CRM.Activity.Appointments.Booking;
 using Nortavex.Business.CRM.Activity.Appointments.Model;
 using Nortavex.Business.Common;
-using Nortavex.Business.Constants.Activities;
-using Nortavex.Business.Constants.Common;
-using Nortavex.Business.Constants.Organization;
+using static Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Common;
+using static Nortavex.Business.Constants.Organization;
 using Nortavex.Business.EmailAccountInfos;
 using Nortavex.Business.Erp.Services;
 using Nortavex.Business.Recurrence;
@@ -35,7 +33,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 
-using ActivitySource = global::ActivitySource;
 using Control = OblaTec.BW2Browser.Forms.Control;
 
 namespace Nortavex.Business.CRM.Activity.Appointments
@@ -88,19 +85,19 @@ namespace Nortavex.Business.CRM.Activity.Appointments
         private static readonly Dictionary<string, (BusinessProperty.BusinessPropertyDataTypeEnum DataType, string DimensionGUID, Func<AppointmentBooking, object> ValueProvider)> AppointmentBookingProperties =
             new Dictionary<string, (BusinessProperty.BusinessPropertyDataTypeEnum DataType, string DimensionGUID, Func<AppointmentBooking, object> ValueProvider)>(StringComparer.InvariantCultureIgnoreCase)
             {
-                { "AppointmentBooking_BookingDate", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, DimensionGUID: null, ValueProvider: x => x.BookingDate) },
-                { "AppointmentBooking_DateStart", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, DimensionGUID: null, ValueProvider: x => x.DateStart) },
-                { "AppointmentBooking_DateEnd", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, DimensionGUID: null, ValueProvider: x => x.DateEnd) },
-                { "AppointmentBooking_AppointmentBookingType_ID", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Relation, DimensionGUID: Nortavex.Business.Constants.Activities.Objects.AppointmentBookingType.Guid, ValueProvider: x => x.AppointmentBookingTypeId) },
-                { "AppointmentBooking_Personnel_ID", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Relation, DimensionGUID: Nortavex.Business.Constants.Organization.Objects.Employee.Guid, ValueProvider: x => x.EmployeeId) },
-                { "AppointmentBooking_Email", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Email) },
-                { "AppointmentBooking_Phone", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Phone) },
-                { "AppointmentBooking_Salutation", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Salutation) },
-                { "AppointmentBooking_FirstName", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.FirstName) },
-                { "AppointmentBooking_LastName", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.LastName) },
-                { "AppointmentBooking_Subject", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Subject) },
-                { "AppointmentBooking_Remarks", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Remarks) },
-                { "AppointmentBooking_Company", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.Text, DimensionGUID: null, ValueProvider: x => x.Company) }
+                { "AppointmentBooking_BookingDate", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tDate, DimensionGUID: null, ValueProvider: x => x.BookingDate) },
+                { "AppointmentBooking_DateStart", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tDate, DimensionGUID: null, ValueProvider: x => x.DateStart) },
+                { "AppointmentBooking_DateEnd", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tDate, DimensionGUID: null, ValueProvider: x => x.DateEnd) },
+                { "AppointmentBooking_AppointmentBookingType_ID", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tID, DimensionGUID: Nortavex.Business.Constants.Activities.Objects.AppointmentBookingType.Guid, ValueProvider: x => x.AppointmentBookingTypeId) },
+                { "AppointmentBooking_Personnel_ID", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tID, DimensionGUID: Nortavex.Business.Constants.Organization.Objects.Employee.Guid, ValueProvider: x => x.EmployeeId) },
+                { "AppointmentBooking_Email", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Email) },
+                { "AppointmentBooking_Phone", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Phone) },
+                { "AppointmentBooking_Salutation", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Salutation) },
+                { "AppointmentBooking_FirstName", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.FirstName) },
+                { "AppointmentBooking_LastName", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.LastName) },
+                { "AppointmentBooking_Subject", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Subject) },
+                { "AppointmentBooking_Remarks", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Remarks) },
+                { "AppointmentBooking_Company", (Type: BusinessProperty.BusinessPropertyDataTypeEnum.tString, DimensionGUID: null, ValueProvider: x => x.Company) }
             };
 
         private static readonly System.Collections.Generic.HashSet<string> editablePropertiesForGoogleAppointments =
@@ -371,15 +368,15 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             // Conflict checking defaults on only for interactive sessions, which can show the
             // conflict wizard.
             CheckConflictsOnSave = this.Application.Interactive;
-            var recurrencePatternTypeProperty = this.Properties.Add(PatternTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Dimension, true);
+            var recurrencePatternTypeProperty = this.Properties.Add(PatternTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tID, true);
             recurrencePatternTypeProperty.ListItems = this.GetPatternTypeListItems();
             // The pattern type is stored on save while description and change flags stay runtime
             // only; the two change flags are saved so that an attendee or resource edit alone
             // still makes the item dirty.
             recurrencePatternTypeProperty.MustNotSave = false;
-            this.Properties.Add(PatternDescriptionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Text, debugOnly: true).MustNotSave = true;
-            this.Properties.Add(AttendeesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.YesNo, debugOnly: true).MustNotSave = false;
-            this.Properties.Add(ResourcesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.YesNo, debugOnly: true).MustNotSave = false;
+            this.Properties.Add(PatternDescriptionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, debugOnly: true).MustNotSave = true;
+            this.Properties.Add(AttendeesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, debugOnly: true).MustNotSave = false;
+            this.Properties.Add(ResourcesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, debugOnly: true).MustNotSave = false;
             this.Menus.Add(ShowRecurrenceMenuKey, ShowRecurrenceMenuKey, "clbappointmentrecurring", "");
             this.appointmentBookingSource = new AppointmentBookingSource(this);
             // The booking fields are added as read-only display values; OnLayout fills them and
@@ -510,19 +507,19 @@ namespace Nortavex.Business.CRM.Activity.Appointments
         {
             if (sharedactions.MenuItem.get_KeyExists("propertychange"))
             {
-                sharedactions.MenuItem.set_CustomData("BW2@AddPropertyChangeActions", false);
+                sharedactions.MenuItem["BW2@AddPropertyChangeActions"] = false;
                 var menuItem = sharedactions.MenuItem.get_Item("propertychange");
                 var directionPropertyChangeActions = new[]
                                                      {
                                                          new PropertyChangeActionInfo(
                                                              "Activity_ShowTimeAs_Dimension_ID",
-                                                             PropertyChangeActionInfo.ExpansionMode.Value, false)
+                                                             PropertyChangeActionInfo.ExpansionMode.None, false)
                                                      };
                 sharedactions.AddPropertyChangeActions(menuItem, itemID, boi, directionPropertyChangeActions);
             }
         }
 
-        [CallableAction(CallableActionMode.Default | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void ShowAddress()
         {
             var url = new GoogleMapsHttpQueryService(Portal)
@@ -541,7 +538,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             this.appointmentAttendeeAvailabilityService =
                 new AppointmentAttendeeAvailabilityService(Portal);
 
-            if (this.Host.get_Control("ListAvailableTimes") is List list)
+            if (this.Host["ListAvailableTimes"] is List list)
             {
                 this.listAvailableTimes = list;
                 this.listAvailableTimes.RowDoubleClick += OnAvailableTimesDoubleClick;
@@ -673,10 +670,10 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             // entirely; it is shown read-only instead.
             if (string.Equals(e.Name, "CheckContainerVisibility", StringComparison.InvariantCultureIgnoreCase)
                 && string.Equals(e.get_StringArgument("ContainerName"), "ContainerKeyDataInfo", StringComparison.InvariantCultureIgnoreCase)
-                && this.ReadOnly && !this.Portal.User.IsAdmin && ((RoleProtector.ProtectionLevel)e.get_Argument("ProtectionLevel")) != RoleProtector.ProtectionLevel.Exclusive)
+                && this.ReadOnly && !this.Portal.User.IsAdmin && ((RoleProtector.ProtectionLevel)e["ProtectionLevel"]) != RoleProtector.ProtectionLevel.ReadWrite)
             {
                 // do not allow hiding key data container completely for non-exclusive access 
-                e.set_Argument("ProtectionLevel", RoleProtector.ProtectionLevel.ReadOnly);
+                e["ProtectionLevel"] = RoleProtector.ProtectionLevel.Read;
             }
 
             this.appointmentAttendeeInputController?.OnControlEvent(sender, e);
@@ -826,7 +823,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             {
                 foreach (var name in new[] { "InputTimeStart", "InputTimeEnd" })
                 {
-                    var control = this.Host.get_Control(name);
+                    var control = this.Host[name];
                     if (control != null)
                     {
                         control.Enabled = !this.IsAllDay;
@@ -1004,7 +1001,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 
         private bool ChangedNotEditablePropertiesForGoogleAppointmentsByUser()
         {
-            if (this.ActivitySource == ActivitySource.GoogleCalendar && !this.Portal.User.IsAPIUser)
+            if (this.ActivitySource == ActivitySource.Google && !this.Portal.User.IsAPIUser)
             {
                 return this.Properties.GetProperties()
                     .Any(c => c.HasChanged && editableOnlyFromGoogleCalendarProperties.Contains(c.Name));
@@ -1256,8 +1253,8 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                 {
                     var email = new EmailAccountInfoProvider(
                         this.Portal,
-                        EmailFormat.Plain,
-                        EmailPurpose.General,
+                        EmailFormat.PlainText,
+                        EmailPurpose.NewEmail,
                         null,
                         this.AssigneeUniqueId).
                         GetReplySender(this.Properties["CalendarActivity_InvitationEmail"].ValueAsString.SplitEmailAddresses());
@@ -1357,7 +1354,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 FROM twofCalendarActivities
 WHERE CalendarActivity_ID = {itemID}"));
 
-            if (activitySource == (int)ActivitySource.GoogleCalendar && !deleteInfo.Portal.User.IsAPIUser)
+            if (activitySource == (int)ActivitySource.Google && !deleteInfo.Portal.User.IsAPIUser)
             {
                 throw new LocalizableException("GoogleAppointmentDeleteError");
             }
@@ -1426,7 +1423,7 @@ WHERE CalendarActivity_ID = {itemID}"));
 
         public override void RestoreFromRecycleBin()
         {
-            if (this.ActivitySource == ActivitySource.GoogleCalendar && !this.Portal.User.IsAPIUser)
+            if (this.ActivitySource == ActivitySource.Google && !this.Portal.User.IsAPIUser)
             {
                 throw new LocalizableException("GoogleAppointmentRestoreError");
             }
@@ -1449,7 +1446,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             }
         }
 
-        [CallableAction(CallableActionMode.Default | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void CreateAndShowAttendeeOccurrence()
         {
             if (this.ID != 0 && !this.IsAttendeeAppointment)
@@ -1576,7 +1573,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             this.attendeeExternalMasterUpdate = true;
         }
 
-        [CallableAction(CallableActionMode.EditMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void Accept()
         {
             string participantComment = OblaTec.BW2Browser.Application.InputTextBox(this, "Comment", "Prime", "msgbox2");
@@ -1588,7 +1585,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             this.ProcessInvitation(CalendarInvitationParticipantStatus.Accepted, participantComment);
         }
 
-        [CallableAction(CallableActionMode.EditMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void Tentative()
         {
             string participantComment = OblaTec.BW2Browser.Application.InputTextBox(this, "Comment", "Prime", "msgbox2");
@@ -1600,7 +1597,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             this.ProcessInvitation(CalendarInvitationParticipantStatus.Tentative, participantComment);
         }
 
-        [CallableAction(CallableActionMode.EditMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void Reject()
         {
             string participantComment = OblaTec.BW2Browser.Application.InputTextBox(this, "Comment", "Prime", "msgbox2");
@@ -1612,7 +1609,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             this.ProcessInvitation(CalendarInvitationParticipantStatus.Declined, participantComment);
         }
 
-        [CallableAction(CallableActionMode.Default | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void ShowEmployeeCalendar()
         {
             if (this.IsAttendeeAppointment)
@@ -1652,7 +1649,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             }
         }
 
-        [CallableAction(CallableActionMode.AppointmentFormMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void CreateAppointmentCopy()
         {
             BusinessItem newAppointment = this.CreateItemCopy();
@@ -1662,7 +1659,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             newAppointment.Show();
         }
 
-        [CallableAction(CallableActionMode.AppointmentFormMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void CreateServiceFromAppointmentDuration()
         {
             if (base.ID == 0)
@@ -1672,13 +1669,13 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             ContainerFactory.GetItem<ITimeRecordCreator>().CreateTimeRecord(new AppointmentTimeRecordSource(this));
         }
 
-        [CallableAction(CallableActionMode.TaskMenu | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void SetReminder15m()
         {
             this.SetReminderBeforeStart(15);
         }
 
-        [CallableAction(CallableActionMode.TaskMenu | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None)]
         public void Complete()
         {
             // Complete, Snooze and Dismiss change only the reminder, and the flag keeps that from
@@ -1710,7 +1707,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             base.DismissReminder();
         }
 
-        [CallableAction(CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None)]
         public void ToRecurrence()
         {
             if (!this.IsOccurrence)
@@ -1764,7 +1761,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
             }
         }
 
-        [CallableAction(CallableActionMode.Default | CallableActionMode.TaskMenu | CallableActionMode.FormMenu)]
+        [CallableAction(CallableActionMode.None | CallableActionMode.None | CallableActionMode.None)]
         public void SetRecurrenceEndDate()
         {
             if (!this.IsOccurrence)
@@ -2004,7 +2001,7 @@ WHERE Recurrence_ID = {this.RecurrenceId}";
         {
             base.SetReadOnly();
             // Google Calendar appointments cannot be changed locally except for a few properties.
-            if (!this.Portal.User.IsAPIUser && this.ActivitySource == ActivitySource.GoogleCalendar)
+            if (!this.Portal.User.IsAPIUser && this.ActivitySource == ActivitySource.Google)
             {
                 foreach (var property in this.Properties.GetProperties().Where(c => !editablePropertiesForGoogleAppointments.Contains(c.Name)))
                 {
@@ -2311,7 +2308,7 @@ JOIN terpActivities ON Recurrence_ID = Activity_Recurrence_ID
                     // Only copy-properties present in the selected columns are taken, since
                     // CreateFromResultSet gets both the joined and the direct select.
                     var properties = RecurrenceService.AppointmentCreateProperties
-                        .Where(x => recurrenceTable.Columns.get_Exists(x.Item1))
+                        .Where(x => recurrenceTable.Columns[x.Item1])
                         .ToDictionary(x => x.Item2, x => recurrenceTable.GetValue(0, x.Item1));
                     return new AppointmentRecurrenceInfo(pattern, properties, null, null);
                 }

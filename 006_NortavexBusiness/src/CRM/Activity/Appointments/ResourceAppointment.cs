@@ -117,12 +117,12 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             {
                 // The default property-change actions are switched off so that only show-as
                 // changes are offered on this item's menu.
-                sharedactions.MenuItem.set_CustomData("BW2@AddPropertyChangeActions", false);
+                sharedactions.MenuItem["BW2@AddPropertyChangeActions"] = false;
 
                 MenuItem target = sharedactions.MenuItem["propertychange"];
                 sharedactions.AddPropertyChangeActions(target, ItemID, boi, new PropertyChangeActionInfo[]
                 {
-                        new PropertyChangeActionInfo("Activity_ShowTimeAs_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.All, false)
+                        new PropertyChangeActionInfo("Activity_ShowTimeAs_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, false)
                 });
             }
         }

@@ -11,7 +11,7 @@ using System.Linq;
 using System.Text;
 using Nortavex;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
 
@@ -62,7 +62,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             catch (BW2CancelledException)
             {
                 trace.Information("Delete job has been manually cancelled");
-                Status = ResultCode.Aborted;
+                Status = ResultCode.Interrupted;
             }
             catch (Exception ex)
             {

@@ -9,7 +9,7 @@ using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.ObjectModel;
 using Nortavex.Business.CRM.Projects.Campaigns;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 
 
 namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
@@ -59,7 +59,7 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
             }
             catch (BW2CancelledException)
             {
-                this.Status = ResultCode.Cancelled;
+                this.Status = ResultCode.Interrupted;
             }
             catch (System.Exception ex)
             {
@@ -117,7 +117,7 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
             foreach (var targetId in command.TargetIds)
             {
                 var campaignTarget = this.Portal.OpenTypedItem<CampaignTarget>(
-                    targetId, Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Modify);
+                    targetId, Objects.CampaignTarget.Id, BusinessItem.OpenStyle.OpenForWrite);
 
                 try
                 {
@@ -219,13 +219,13 @@ namespace Nortavex.Business.CRM.Projects.CampaignTargetGeneration
             // An unknown target type creates nothing and returns 0 without raising an error.
             switch (command.CampaignTargetType)
             {
-                case CampaignTargetType.Company:
+                case CampaignTargetType.Account:
                     return CreateAccountTargets(command);
-                case CampaignTargetType.CompanyContactPerson:
+                case CampaignTargetType.AccountContact:
                     return CreateAccountContactTargets(command);
                 case CampaignTargetType.Employee:
                     return this.CreateEmployeeTargets(command);
-                case CampaignTargetType.Subscriber:
+                case CampaignTargetType.CampaignSubscriber:
                     return this.CreateSubscriberTargets(command);
                 default:
                     return 0;

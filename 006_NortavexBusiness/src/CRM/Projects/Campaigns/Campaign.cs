@@ -10,14 +10,14 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Global;
-using Nortavex.Business.Constants;
+using Application = OblaTec.BW2Browser.Application;
+using static Nortavex.Business.Constants;
 using Nortavex.Controls;
 using Nortavex.Controls.Dashboard;
 using Nortavex.Controls.Dashboard.DataSource;
 using Nortavex.Controls.Scheduler;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.Projects.CampaignTargetGeneration;
-using Nortavex.Business.Extensions;
 using Nortavex.ObjectModel;
 using Nortavex.Workflows;
 using OblaTec.BusinessSuite.Projects;
@@ -138,7 +138,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                 // this, the next save would fail the check in OnBeforeSave.
                 if (!sender.ValueAsBoolean)
                 {
-                    Properties["Project_CampaignSubscriptionType"].ManagedValue = (int)CampaignSubscriptionType.None;
+                    Properties["Project_CampaignSubscriptionType"].ManagedValue = (int)CampaignSubscriptionType.NoOptIn;
                 }
                 // Refreshes the read-only state, because the subscription type is only editable
                 // while IsNewsletter is true.
@@ -168,7 +168,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
             // valid on a newsletter campaign.
             if (!IsNewsletter)
             {
-                if (this.CampaignSubscriptionType != CampaignSubscriptionType.None)
+                if (this.CampaignSubscriptionType != CampaignSubscriptionType.NoOptIn)
                 {
                     throw new BW2CancelledException($"Subscription type {this.CampaignSubscriptionType} requires active {"IsNewsletter"}");
                 }
@@ -290,7 +290,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                 {
                     e.Handled = true;
                     ItemUniqueId newItemUniqueId = CreateFollowUpProject(Business.Constants.Projects.Objects.Opportunity.Guid, 0, 0);
-                    OpenItem(newItemUniqueId.Id, newItemUniqueId.Boid, BusinessItem.OpenStyle.Select).Show();
+                    OpenItem(newItemUniqueId.Id, newItemUniqueId.Boid, BusinessItem.OpenStyle.Normal).Show();
                 }
                 else if (string.Equals(sender.Name, "TGProjects"))
                 {
@@ -298,7 +298,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                     if (sender.MenuItem.get_Item("NewItem") is DropDownButtonMenuItem miNew)
                     {
                         ItemUniqueId newItemUniqueId = CreateFollowUpProject(miNew.SelectedItem?.Key, 0, 0);
-                        OpenItem(newItemUniqueId.Id, newItemUniqueId.Boid, BusinessItem.OpenStyle.Select).Show();
+                        OpenItem(newItemUniqueId.Id, newItemUniqueId.Boid, BusinessItem.OpenStyle.Normal).Show();
                     }
                 }
                 else if (string.Equals(sender.Name, "TGActivityTemplateSelectors"))
@@ -426,7 +426,7 @@ WHERE CampaignTarget_Project_ID = {ID}");
         /// </summary>
         private void AddMenuToTreeGrid(string treeGridName, string menuKey)
         {
-            if (Host.get_Control(treeGridName) is TreeGrid treeGrid && !treeGrid.ToolBar.get_Exists(menuKey))
+            if (Host[treeGridName] is TreeGrid treeGrid && !treeGrid.ToolBar.get_Exists(menuKey))
             {
                 treeGrid.ToolBar.Add(Menus[menuKey], true, treeGrid.ToolBar.AddCell(false));
             }
@@ -470,12 +470,12 @@ WHERE CampaignTarget_Project_ID = {ID}");
         /// </summary>
         protected virtual IEnumerable<long> GetTargetsByAccounts()
         {
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             string f1 = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignTarget_Account_ID = Account_ID AND CampaignTarget_Project_ID = " + ID + " AND CampaignTarget_AccountContact_ID IS NULL)";
             long[] targetAccountIds = BrowseMultiSelect(Business.Constants.Accounts.Groups.Accounts.Guid, f1, "", ref button, null);
             // Any button other than None from the browse dialog is treated as cancel, and yields
             // an empty list.
-            if (button != MessageBoxButton.None)
+            if (button != MessageBoxButton.OK)
             {
                 return Enumerable.Empty<long>();
             }
@@ -490,10 +490,10 @@ WHERE CampaignTarget_Project_ID = {ID}");
 
         protected virtual IEnumerable<long> GetTargetsByContacts()
         {
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             string filter = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignTarget_AccountContact_ID = AccountContact_ID AND CampaignTarget_Project_ID = " + ID + ")";
             long[] targetContactIds = BrowseMultiSelect(Business.Constants.Accounts.Groups.Contacts.Guid, filter, "", ref button, null);
-            if (button != MessageBoxButton.None)
+            if (button != MessageBoxButton.OK)
             {
                 return Enumerable.Empty<long>();
             }
@@ -503,15 +503,15 @@ WHERE CampaignTarget_Project_ID = {ID}");
         private void CreateTargetsByContacts()
         {
             var targetContactIds = GetTargetsByContacts();
-            CreateTargets(targetContactIds, CampaignTargetType.Contact);
+            CreateTargets(targetContactIds, CampaignTargetType.AccountContact);
         }
 
         protected virtual IEnumerable<long> GetTargetsByPersonnels()
         {
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             string filter = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignTarget_Personnel_ID = Personnel_ID AND CampaignTarget_Project_ID = " + ID + ")";
             long[] targetPersonnelIds = BrowseMultiSelect(Business.Constants.Organization.Groups.Employees.Guid, filter, "", ref button, null);
-            if (button != MessageBoxButton.None)
+            if (button != MessageBoxButton.OK)
             {
                 return Enumerable.Empty<long>();
             }
@@ -521,15 +521,15 @@ WHERE CampaignTarget_Project_ID = {ID}");
         private void CreateTargetsByPersonnels()
         {
             var targetPersonnelIds = GetTargetsByPersonnels();
-            CreateTargets(targetPersonnelIds, CampaignTargetType.Personnel);
+            CreateTargets(targetPersonnelIds, CampaignTargetType.Employee);
         }
 
         protected virtual IEnumerable<long> GetTargetsBySubscriber()
         {
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             string f1 = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignSubscriber_ID = CampaignTarget_CampaignSubscriber_ID AND CampaignTarget_Project_ID = " + ID + ")";
             long[] targetAccountIds = BrowseMultiSelect(Business.Constants.Projects.Objects.CampaignSubscriber.Guid, f1, "", ref button, null);
-            if (button != MessageBoxButton.None)
+            if (button != MessageBoxButton.OK)
             {
                 return Enumerable.Empty<long>();
             }
@@ -539,7 +539,7 @@ WHERE CampaignTarget_Project_ID = {ID}");
         private void CreateTargetsBySubscriber()
         {
             var subscriberIds = GetTargetsBySubscriber();
-            CreateTargets(subscriberIds, CampaignTargetType.Subscriber);
+            CreateTargets(subscriberIds, CampaignTargetType.CampaignSubscriber);
         }
 
         /// <summary>
@@ -644,7 +644,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
             {
                 return;
             }
-            var TGAccounts = (TreeGrid)Host.get_Control("TGAccounts");
+            var TGAccounts = (TreeGrid)Host["TGAccounts"];
             var selectedTargetIds = TGAccounts.GetSelectedIDs();
 
             string action = null;
@@ -785,7 +785,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
 
             if (workflow.Id != 0)
             {
-                var TGAccounts = (TreeGrid)Host.get_Control("TGAccounts");
+                var TGAccounts = (TreeGrid)Host["TGAccounts"];
                 var selectedAccountIds = TGAccounts.GetSelectedIDs();
 
                 foreach (long projectAccountId in selectedAccountIds)
@@ -804,7 +804,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
         {
             if (e is DashboardControl.LoadingDefinition)
             {
-                var dashboardDefinitionItem = OpenItem("97644f7d-7d9c-4c86-98e4-f5b56a0aef08", BusinessItem.OpenStyle.QuickLoad);
+                var dashboardDefinitionItem = OpenItem("97644f7d-7d9c-4c86-98e4-f5b56a0aef08", BusinessItem.OpenStyle.Normal);
                 try
                 {
                     string definitionXml = dashboardDefinitionItem.Properties["Dashboard_DefinitionXML"].ValueAsString;
@@ -850,7 +850,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
                 return;
             }
 
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             long workflowDefinitionId = Browse("16c47f04-a742-44b1-935f-e0f0af209dab", "", "", "", true, ref button);
             if (button != MessageBoxButton.Cancel && workflowDefinitionId != 0)
             {
@@ -877,11 +877,11 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
                 return;
             }
 
-            var button = MessageBoxButton.None;
+            var button = MessageBoxButton.OK;
             long templateSelectorId = Browse("c07ee693-abdb-459d-bb8c-17cefbf79e32", "", "", "", true, ref button);
             if (button != MessageBoxButton.Cancel && templateSelectorId != 0)
             {
-                var item = OpenItem(templateSelectorId, BusinessItem.OpenStyle.QuickLoad);
+                var item = OpenItem(templateSelectorId, BusinessItem.OpenStyle.Normal);
                 try
                 {
                     ((TemplateSelector)item).CreateCopy(ID);
@@ -897,7 +897,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
         /// Converts each related campaign into a newsletter using the parameters collected once by
         /// the wizard.
         /// </summary>
-        [CallableAction(CallableActionMode.SingleSelectionRequired)]
+        [CallableAction(CallableActionMode.SharedAction)]
         public static void ChangeSubscriptionConfirmationType(ActionCallerInfo aci)
         {
             if (aci.RelatedItemIDRange.Length == 0)
@@ -922,7 +922,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
 
             foreach (var itemId in aci.RelatedItemIDRange)
             {
-                var campaign = portal.OpenTypedItem<Campaign>(itemId, Business.Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.PrivateEdit);
+                var campaign = portal.OpenTypedItem<Campaign>(itemId, Business.Constants.Projects.Objects.Campaign.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     campaign.ChangeSubscriptionConfirmationType(conversionParameters);

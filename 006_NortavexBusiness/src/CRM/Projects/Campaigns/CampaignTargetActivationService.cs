@@ -6,7 +6,7 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
 
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Projects.Objects;
+using static Nortavex.Business.Constants.Projects.Objects;
 
 using static OblaTec.BW2Global.BW2GlobalModule;
 
@@ -110,14 +110,14 @@ LEFT OUTER JOIN terpAccountsContacts ON CampaignTarget_AccountContact_ID = Accou
                 return;
             }
 
-            dbs.AddIf(DBCondition.IsInterNet, "UpdatedCampaignTargets");
+            dbs.AddIf(DBCondition.NonEmpty, "UpdatedCampaignTargets");
             dbs.AddMark("ReachedMaximumNumberOfCampaignTargets");
             // Fails the script when active Active or Bounced targets exceed the licensed maximum;
             // Unsubscribed ones do not count.
-            dbs.AddCheck(CheckType.KeepNotTrue, $@"SELECT 1 
+            dbs.AddCheck(CheckType.Empty, $@"SELECT 1 
 FROM terpCampaignTargets 
 WHERE CampaignTarget_Active = 1  
-AND CampaignTarget_SubscriptionStatus IN ({(int)CampaignTargetSubscriptionStatus.Active}, {(int)CampaignTargetSubscriptionStatus.Bounced})
+AND CampaignTarget_SubscriptionStatus IN ({(int)CampaignTargetSubscriptionStatus.SubscriptionConfirmed}, {(int)CampaignTargetSubscriptionStatus.Bounced})
 HAVING COUNT(1) > {maxCampaignTargetsCount}");
             dbs.AddMark(string.Empty);
             dbs.AddEndIf();

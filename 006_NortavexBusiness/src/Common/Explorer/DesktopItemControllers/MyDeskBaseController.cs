@@ -7,7 +7,6 @@ using Nortavex.Controls.Explorer.DesktopItemViews;
 using Nortavex.Controls.Explorer;
 using System.Drawing;
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Business.Customizations;
 using Nortavex.Utils;
 using Nortavex.BW2Client.Extensions;
 using System.Threading.Tasks;
@@ -27,7 +26,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
         {
             // Opened alone rather than in a window, so the item can be changed and saved without
             // being shown.
-            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Alone);
+            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Normal);
             try
             {
                 ((OblaTec.BusinessSuite.Activities.ActivityBase)(object)item).MarkComplete();
@@ -46,7 +45,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
         }
         public async Task RemindItem(IInteractive interactive, TDesktopBaseItemInfo deskItem)
         {
-            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Alone);
+            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Normal);
             try
             {
                 ((object)item as IReminderActivityItem).Snooze(15);
@@ -61,7 +60,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
         }
         public async Task OpenItem(IInteractive interactive, TDesktopBaseItemInfo deskItem)
         {
-            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.ChildWindow);
+            var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Normal);
             item.Show();
             await Task.CompletedTask;
         }

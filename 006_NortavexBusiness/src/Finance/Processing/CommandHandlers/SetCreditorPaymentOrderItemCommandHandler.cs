@@ -1,7 +1,7 @@
 using System;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Purchase;
+using static Nortavex.Business.Constants.Purchase;
 using Nortavex.Business.Finance.PaymentOrders;
 using Nortavex.Business.Finance.Processing.Commands;
 
@@ -20,7 +20,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
         public override void Handle(SetPaymentOrderItemStatusCommand command, ProcessingContext context)
         {
-            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, Objects.PaymentOrder.Id, BusinessItem.OpenStyle.Static);
+            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, Objects.PaymentOrder.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 var paymentOrderStatus = paymentOrder.Properties["PaymentOrder_Status_Dimension_ID"].ValueAsInt64;
@@ -36,13 +36,13 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
                 // The line is opened through its parent order, so each has its own try/finally and
                 // the line closes before the order.
-                BusinessItem paymentOrderItem = paymentOrder.OpenItem(command.ItemId, Objects.PaymentOrderItem.Id, BusinessItem.OpenStyle.Static);
+                BusinessItem paymentOrderItem = paymentOrder.OpenItem(command.ItemId, Objects.PaymentOrderItem.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     var status = (PaymentOrderItemStatus)(paymentOrderItem.Properties["PurchasePaymentOrderItem_Status"].ValueAsInt32);
                     // Completed and Rejected are final, so a second confirmation throws instead of
                     // overwriting the earlier result.
-                    if (status == PaymentOrderItemStatus.Completed || status == PaymentOrderItemStatus.Rejected)
+                    if (status == PaymentOrderItemStatus.SuccessfulAndConfirmed || status == PaymentOrderItemStatus.FailedAndConfirmed)
                     {
                         throw new InvalidOperationException($"Cannot confirm payment order item, it is already confirmed");
                     }

@@ -1,7 +1,7 @@
 using System;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Sales;
+using static Nortavex.Business.Constants.Sales;
 using Nortavex.Business.Finance.PaymentOrders;
 using Nortavex.Business.Finance.Processing.Commands;
 
@@ -20,7 +20,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
         public override void Handle(SetPaymentOrderItemStatusCommand command, ProcessingContext context)
         {
-            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, Objects.PaymentOrder.Id, BusinessItem.OpenStyle.Static);
+            BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, Objects.PaymentOrder.Id, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 var paymentOrderStatus = paymentOrder.Properties["PaymentOrder_Status_Dimension_ID"].ValueAsInt64;
@@ -34,12 +34,12 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
                         " Modification of item statuses is allowed only for orders in status [Released]");
                 }
 
-                BusinessItem paymentOrderItem = paymentOrder.OpenItem(command.ItemId, Objects.PaymentOrderItem.Id, BusinessItem.OpenStyle.Static);
+                BusinessItem paymentOrderItem = paymentOrder.OpenItem(command.ItemId, Objects.PaymentOrderItem.Id, BusinessItem.OpenStyle.OpenForWrite);
                 try
                 {
                     var status = (PaymentOrderItemStatus)(paymentOrderItem.Properties["SalesPaymentOrderItem_Status"].ValueAsInt32);
                     // Completed and Rejected are final and cannot be confirmed again.
-                    if (status == PaymentOrderItemStatus.Completed || status == PaymentOrderItemStatus.Rejected)
+                    if (status == PaymentOrderItemStatus.SuccessfulAndConfirmed || status == PaymentOrderItemStatus.FailedAndConfirmed)
                     {
                         throw new InvalidOperationException($"Cannot confirm payment order item, it is already confirmed");
                     }

@@ -4,7 +4,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Finance.Processing.Commands;
-using Nortavex.Business.Constants.Finance.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 
 namespace Nortavex.Business.Finance.Processing.CommandHandlers
 {
@@ -16,7 +16,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
 		public override void Handle(UpdateFinancialStatementBatchItemStatusCommand command, ProcessingContext context)
 		{
-			var batchItem = Portal.OpenItem(command.FinancialStatementBatchItemId, FinancialStatementBatchItem.Id, BusinessItem.OpenStyle.ReadWrite);
+			var batchItem = Portal.OpenItem(command.FinancialStatementBatchItemId, FinancialStatementBatchItem.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				// The command must name the same statement the batch item already refers to;
@@ -49,7 +49,7 @@ WHERE FinancialStatement_ID = {financialStatementId}";
 				.Select(r => (FinancialStatementStatus)Convert.ToInt32(r["FinancialStatement_Status"]))
 				.Single();
 			if (statementRows == FinancialStatementStatus.Closed)
-				return FinancialStatementItemStatus.Confirmed;
+				return FinancialStatementItemStatus.Linked;
 			return FinancialStatementItemStatus.Linked;
 		}
 	}

@@ -2,8 +2,8 @@ using System;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Business.Finance.Processing.CommandHandlers;
-using Nortavex.Business.Constants.Purchase.Objects;
-using Nortavex.Business.Constants.Purchase.Dimensions;
+using static Nortavex.Business.Constants.Purchase.Objects;
+using static Nortavex.Business.Constants.Purchase.Dimensions;
 
 namespace Nortavex.Business.Finance.Processing.Commands
 {
@@ -20,7 +20,7 @@ namespace Nortavex.Business.Finance.Processing.Commands
 		}
 		public override void Handle(SetCreditorInvoiceStatusNotPaidCommand command, ProcessingContext context)
 		{
-			var document = Portal.OpenItem(command.DocumentId, Invoice.Id, BusinessItem.OpenStyle.ReadWrite);
+			var document = Portal.OpenItem(command.DocumentId, Invoice.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				// Runs before the order check so an invoice in the wrong state fails regardless of

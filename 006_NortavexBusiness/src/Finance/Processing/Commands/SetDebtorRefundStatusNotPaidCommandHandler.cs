@@ -1,9 +1,9 @@
 using System;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.Sales.Dimensions;
+using static Nortavex.Business.Constants.Sales.Dimensions;
 using Nortavex.Business.Finance.Processing.CommandHandlers;
-using Nortavex.Business.Constants.Sales.Objects;
+using static Nortavex.Business.Constants.Sales.Objects;
 
 namespace Nortavex.Business.Finance.Processing.Commands
 {
@@ -21,7 +21,7 @@ namespace Nortavex.Business.Finance.Processing.Commands
 
 		public override void Handle(SetDebtorRefundStatusNotPaidCommand command, ProcessingContext context)
 		{
-			var document = Portal.OpenItem(command.DocumentId, Refund.Id, BusinessItem.OpenStyle.ReadWrite);
+			var document = Portal.OpenItem(command.DocumentId, Refund.Id, BusinessItem.OpenStyle.OpenForWrite);
 			try
 			{
 				paymentOrderItemDocumentValidator.AssertDebtorDocumentStatusInPaymentOrder(document);

@@ -6,26 +6,19 @@ using OblaTec.BusinessSuite;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
-using OblaTec.BW2Browser.Constants;
-using OblaTec.BW2Browser.Control;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using OblaTec.BW2Browser.Forms;
-using OblaTec.BW2Browser.Infos.PropertyInfo;
-using OblaTec.BW2Browser.Sql;
+using static OblaTec.BW2Browser.Infos.PropertyInfo;
 using OblaTec.BW2Browser.Tools;
 using Control = OblaTec.BW2Browser.Forms.Control;
 using Nortavex;
 using Nortavex.Business;
-using Nortavex.Business.Finance.JournalEntries;
 using Nortavex.Business.Finance.CashManagement;
-using Nortavex.Business.Finance.Reports;
-using Nortavex.Business.Finance.Orders;
 using Nortavex.Business.Finance.Processing;
 using Nortavex.Business.Finance.Processing.Builders;
 using Nortavex.Business.Finance.Processing.BuilderFactories;
 using Nortavex.Business.Finance.Processing.Commands;
 using Nortavex.Business.Finance.Processing.CommandHandlers;
-using Nortavex.Business.Finance.Processing.CommandFactories;
 using Nortavex.Business.Finance.Processing.Structures;
 using Nortavex.Business.Finance.Processing.Utils;
 using Nortavex.Diagnostics;
@@ -100,17 +93,17 @@ namespace  Nortavex.Business.Finance.Processing.ManualMatching
 		protected override void OnCreate()
 		{
             base.OnCreate();
-            Properties.Add(FinancialStatementItemPropertyName, BusinessPropertyDataTypeEnum.Int64, true);
-            Properties.Add(TransactionAmountPropertyName, BusinessPropertyDataTypeEnum.Decimal, true);
-            Properties.Add(TransactionDatePropertyName, BusinessPropertyDataTypeEnum.DateTime, true);
-            Properties.Add(TransactionCurrencyPropertyName, BusinessPropertyDataTypeEnum.Int64, true);
-            Properties.Add(TransactionBankAccountPropertyName, BusinessPropertyDataTypeEnum.Int64, true);
-            Properties.Add(TransactionCounterPartyNamePropertyName, BusinessPropertyDataTypeEnum.String, true);
-            Properties.Add(TransactionCounterPartyAddressPropertyName, BusinessPropertyDataTypeEnum.String, true);
-            Properties.Add(TransactionTypePropertyName, BusinessPropertyDataTypeEnum.String, true);
-            Properties.Add(TransactionAdditionalInfoPropertyName, BusinessPropertyDataTypeEnum.String, true);
-            Properties.Add(AccountPropertyName, BusinessPropertyDataTypeEnum.Int64, true).BrowseGUID = Constants.Accounts.Groups.Accounts.Guid;
-            Properties.Add(RelatedDocumentBalancePropertyName, BusinessPropertyDataTypeEnum.Decimal, true);            
+            Properties.Add(FinancialStatementItemPropertyName, BusinessPropertyDataTypeEnum.tInteger, true);
+            Properties.Add(TransactionAmountPropertyName, BusinessPropertyDataTypeEnum.tDecimal, true);
+            Properties.Add(TransactionDatePropertyName, BusinessPropertyDataTypeEnum.tDate, true);
+            Properties.Add(TransactionCurrencyPropertyName, BusinessPropertyDataTypeEnum.tInteger, true);
+            Properties.Add(TransactionBankAccountPropertyName, BusinessPropertyDataTypeEnum.tInteger, true);
+            Properties.Add(TransactionCounterPartyNamePropertyName, BusinessPropertyDataTypeEnum.tString, true);
+            Properties.Add(TransactionCounterPartyAddressPropertyName, BusinessPropertyDataTypeEnum.tString, true);
+            Properties.Add(TransactionTypePropertyName, BusinessPropertyDataTypeEnum.tString, true);
+            Properties.Add(TransactionAdditionalInfoPropertyName, BusinessPropertyDataTypeEnum.tString, true);
+            Properties.Add(AccountPropertyName, BusinessPropertyDataTypeEnum.tInteger, true).BrowseGUID = Constants.Accounts.Groups.Accounts.Guid;
+            Properties.Add(RelatedDocumentBalancePropertyName, BusinessPropertyDataTypeEnum.tDecimal, true);            
 
 			Menus.Add(ExecuteSelectedBuilderMenuKey, "Execute", "Navigate-Forward", "");
 			Menus.Add(AddMatchBuilderMenuKey, "Match to ...", "Find", "");			
@@ -123,11 +116,11 @@ namespace  Nortavex.Business.Finance.Processing.ManualMatching
 		protected override void OnLayout()
 		{
 			base.OnLayout();
-			BuildersTreeGrid = Host.GetControl(CreateBuildersTreeGridName) as TreeGrid;
+			BuildersTreeGrid = Host[CreateBuildersTreeGridName] as TreeGrid;
             BuildersTreeGrid.SelectedItemIDChanged += BuilderTreeGrid_SelectedItemIDChanged;
 
-            AllDocumentsTreeGrid = Host.GetControl(AllDocumentsTreeGridName) as TreeGrid;
-            RelatedDocumentsTreeGrid = Host.GetControl(RelatedDocumentsTreeGridName) as TreeGrid;
+            AllDocumentsTreeGrid = Host[AllDocumentsTreeGridName] as TreeGrid;
+            RelatedDocumentsTreeGrid = Host[RelatedDocumentsTreeGridName] as TreeGrid;
 
             BuilderModels.Modified += BuilderModels_Modified;
 			ConfigureTreeGridToolbars();

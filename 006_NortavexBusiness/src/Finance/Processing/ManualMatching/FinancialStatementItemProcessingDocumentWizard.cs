@@ -10,18 +10,13 @@ using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
-using OblaTec.BW2Browser.Data;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
-using OblaTec.BW2Browser.Windows;
-using OblaTec.BW2Browser.Wizards;
 using OblaTec.BusinessSuite;
-using OblaTec.BusinessSuite.Controls;
-using OblaTec.BusinessSuite.Extensions;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Accounts;
-using Nortavex.Business.Constants.Accounts.Objects;
+using static Nortavex.Business.Constants.Accounts;
+using static Nortavex.Business.Constants.Accounts.Objects;
 using Nortavex.Business.Finance.CashManagement;
 using Nortavex.Business.Finance.Processing.BuilderFactories;
 using Nortavex.Business.Finance.Processing.Builders;
@@ -95,7 +90,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 
 			// The cleared flag is written only when the target table has that column, because the
 			// two grids may define different columns.
-			if (documentTable.Columns.get_Exists(DocumentIsClearedColumnName))
+			if (documentTable.Columns[DocumentIsClearedColumnName])
 			{
 				documentTable.SetValue(newIndex, DocumentIsClearedColumnName, document.IsCleared);
 			}
@@ -105,20 +100,20 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 		{
 			base.OnCreate();
 
-			Properties.Add(FinancialStatementItemPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true, ContentType.DataValue, 0);
-			Properties.Add(TransactionAmountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Currency, true);
-			Properties.Add(TransactionDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true);
-			Properties.Add(TransactionCurrencyPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true);
-			Properties.Add(TransactionBankAccountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true);
-			Properties.Add(TransactionCounterPartyNamePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.String, true);
-			Properties.Add(TransactionCounterPartyAddressPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.String, true);
-			Properties.Add(TransactionTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.String, true);
-			Properties.Add(TransactionAdditionalInfoPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.String, true);
+			Properties.Add(FinancialStatementItemPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, ContentType.ctNormal, 0);
+			Properties.Add(TransactionAmountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true);
+			Properties.Add(TransactionDatePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true);
+			Properties.Add(TransactionCurrencyPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true);
+			Properties.Add(TransactionBankAccountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true);
+			Properties.Add(TransactionCounterPartyNamePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true);
+			Properties.Add(TransactionCounterPartyAddressPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true);
+			Properties.Add(TransactionTypePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true);
+			Properties.Add(TransactionAdditionalInfoPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true);
 
-			Properties.Add(AccountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true)
+			Properties.Add(AccountPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true)
 			          .BrowseGUID = Nortavex.Business.Constants.Accounts.Groups.Accounts.Guid;
 
-			Properties.Add(RelatedDocumentBalancePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.Currency, true);
+			Properties.Add(RelatedDocumentBalancePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, true);
 			
 			Menus.Add(AddMatchBuilderMenuKey, "FinancialMatchingWizard.Action.MatchTo", "Find");
 			Menus.Add(AddCreateBuilderMenuKey, "FinancialMatchingWizard.Action.Create", "AddItem");
@@ -131,8 +126,8 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 		{
 			base.OnLayout();
 
-			allDocumentsTreeGrid = Host.get_Control(AllDocumentsTreeGridName) as TreeGrid;
-			relatedDocumentsTreeGrid = Host.get_Control(RelatedDocumentsTreeGridName) as TreeGrid;
+			allDocumentsTreeGrid = Host[AllDocumentsTreeGridName] as TreeGrid;
+			relatedDocumentsTreeGrid = Host[RelatedDocumentsTreeGridName] as TreeGrid;
 
 			if (relatedDocumentsTreeGrid != null)
 			{
@@ -194,11 +189,11 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 			}
 
 			var menuItem = Menus[ExecuteSelectedDocumentBuilderMenuKey];
-			menuItem.CurrentCaption = builderModel.Caption.Translate();
+			menuItem.CurrentCaption = LocalizableMessageTranslator.Translate(builderModel.Caption);
 			menuItem.ClearCustomData();
 			// The model is stored on the shared menu item, and OnMenuItemClickInternal reads it
 			// back under the same key.
-			menuItem.set_CustomData(ExecuteSelectedDocumentBuilderMenuKey, builderModel);
+			menuItem[ExecuteSelectedDocumentBuilderMenuKey] = builderModel;
 			menuBar.Add(menuItem);
 
 			return true;
@@ -231,7 +226,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 				builderMenuItem.PictureID = builderMenu.PictureKey;
 
 				builderMenuItem.ClearCustomData();
-				builderMenuItem.set_CustomData(RelatedDocumentsTreeGridContextActionName, model);
+				builderMenuItem[RelatedDocumentsTreeGridContextActionName] = model;
 				menuBar.Add(builderMenuItem);
 			}
 		}
@@ -440,7 +435,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 		{
 			// Only CRDT transactions get the credit menus. Every other transaction type falls back
 			// to the debit menus.
-			if (FinancialStatementItem.TransactionType == BankTransactionType.CRDT)
+			if (FinancialStatementItem.TransactionType == BankTransactionType.Credit)
 			{
 				transactionAddBuilderMenus = new CreditTransactionAddBuilderMenus(this, loader, FinancialStatementItem, AccountId);
 			}
@@ -501,11 +496,11 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 			BuilderModel selectedModel = null;
 			if (sender.Key == ExecuteSelectedDocumentBuilderMenuKey)
 			{
-				selectedModel = sender.get_CustomData(ExecuteSelectedDocumentBuilderMenuKey) as BuilderModel;
+				selectedModel = sender[ExecuteSelectedDocumentBuilderMenuKey] as BuilderModel;
 			}
-			else if (sender.get_CustomData(RelatedDocumentsTreeGridContextActionName) != null)
+			else if (sender[RelatedDocumentsTreeGridContextActionName] != null)
 			{
-				selectedModel = sender.get_CustomData(RelatedDocumentsTreeGridContextActionName) as BuilderModel;
+				selectedModel = sender[RelatedDocumentsTreeGridContextActionName] as BuilderModel;
 			}
 			else
 			{
@@ -550,9 +545,9 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 		private void ExecuteBuilder(BuilderModel selectedModel)
 		{
 			var confirmation = new LocalizableMessage("FinancialMatchingWizard.ExecuteBuilderConfirmation",	"Confirm the following selection action: [{action}]");
-			confirmation.SetString("action", selectedModel.Caption.Translate());
+			confirmation.SetString("action", LocalizableMessageTranslator.Translate(selectedModel.Caption));
 
-			if (Ask<IInteractive>(YesNoResult.Yes, confirmation.Translate()) != YesNoResult.Yes)
+			if (Ask<IInteractive>(YesNoResult.Yes, LocalizableMessageTranslator.Translate(confirmation)) != YesNoResult.Yes)
 			{
 				return;
 			}
@@ -568,7 +563,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 				var executor = new Executor(Portal, true);
 
 				var errors = executor.ExecuteCommands(commands)
-				                     .Where(r => r.Status == CommandStatus.Failed)
+				                     .Where(r => r.Status == CommandStatus.Fail)
 				                     .ToList();
 
 				// The statement status is updated even if some commands failed, because successful

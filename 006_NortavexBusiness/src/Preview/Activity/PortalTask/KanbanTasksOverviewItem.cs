@@ -5,32 +5,21 @@ using System.Linq;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.ObjectActions;
+using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.PostingEngine;
 using OblaTec.BW2Browser.Tools;
-using OblaTec.BW2Browser.Wizards;
-using OblaTec.BW2Browser.Wizards.Parameters;
 using OblaTec.BW2Global;
-using OblaTec.BW2Global.Tracing;
-using OblaTec.BW2Reporting;
 using OblaTec.BusinessSuite;
-using OblaTec.Licensing;
 using Csla;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.BW2Client.PluginFramework;
 using Nortavex.Business.Common;
-using Nortavex.Business.Contracts;
-using Nortavex.Business.Preview.Activity.OutlookTask;
-using Nortavex.Business.Preview.Activity.TelephonyHistory;
 using Nortavex.Controls;
 using Nortavex.Controls.Activities;
 using Nortavex.Controls.Explorer.DesktopItemViews.Organizer;
 using Nortavex.Controls.Preview.Activity;
-using Nortavex.IntegrationLayer.Contract.Filters;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;
 using TranslationCacheExtensions = Nortavex.BW2Client.Extensions.TranslationCacheExtensions;
@@ -182,7 +171,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
 
         private async Task OpenActivity( IInteractive i, ItemUniqueId itemUID )
         {
-            this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Show_Always ).Show();
+            this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Normal ).Show();
             await Task.CompletedTask;
         }
 
@@ -430,7 +419,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
 
         private async Task OpenItemAction( IInteractive interactive, ItemUniqueId itemUID )
         {
-            this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Show_Always ).Show();
+            this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Normal ).Show();
             await Task.CompletedTask;
         }
 
@@ -443,7 +432,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
             BusinessItem item = null;
             try
             {
-                item = this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.Edit );
+                item = this.OpenItem( itemUID.Id, itemUID.Boid, BusinessItem.OpenStyle.OpenForWrite );
                 item.Properties["Activity_Status_Dimension_ID"].Value = statusValue;
                 item.SaveAndClose( );
             }
@@ -497,7 +486,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
                 }
 
                 businessItem = portal.OpenItem( id,
-                    BusinessItem.OpenStyle.Show_Always,
+                    BusinessItem.OpenStyle.Normal,
                     relatedItemInfo );
                 if ( businessItem == null )
                     return Task.CompletedTask;

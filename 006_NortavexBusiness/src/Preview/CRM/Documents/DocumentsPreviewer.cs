@@ -4,29 +4,20 @@ using System.Data.SqlClient;
 using System.Linq;
 using System.Web;
 
-using OblaTec.BusinessSuite.Controls.ListOfItems;
-using OblaTec.BW2Browser.Menus;
-using BW2Global.Services.DataAccess.Linq;
-using OblaTec.BWControls.Activity;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BWControls.DetailWindow;
-using OblaTec.BWControls.LayoutWindow;
 using Nortavex;
 using Nortavex.Controls.ListOfItems;
 using Nortavex.Controls.ListOfItems.Grid;
 using Nortavex.Previews.Models;
 using Nortavex.Controls;
 using Nortavex.Controls.Preview.Activity;
-using Nortavex.Previews.Models.ListOfItems;
-using Nortavex.Previews.Models.ListOfItems.Grid;
-using Nortavex.Previews.Models.Previewer;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Nortavex.Controls.Document;
 using Nortavex.Business;
 using Nortavex.BW2Client.Extensions;
+using ActionInfo = Nortavex.Previews.Models.ActionInfo;
 
 namespace Nortavex.Business.Preview.CRM.Documents
 {
@@ -164,7 +155,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
         private void OpenDocument(long id, IInteractive i)
         {
             // The item is disposed when the using block ends, even if the default action throws.
-            using (var bi = DataProvider.Portal.OpenItem(id, BusinessItem.OpenStyle.Default, null))
+            using (var bi = DataProvider.Portal.OpenItem(id, BusinessItem.OpenStyle.Normal, null))
             {
                 try
                 {

@@ -4,12 +4,11 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Messaging;
 using Nortavex.Business;
 using Nortavex.Business.Common;
 using Nortavex.Business.Common.HtmlTemplates;
-using Nortavex.Business.Constants.Common.Objects;
-using Nortavex.Business.Constants.Common.Registry;
+using static Nortavex.Business.Constants.Common.Objects;
+using static Nortavex.Business.Constants.Common.Registry;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.ObjectModel;
 
@@ -114,7 +113,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetMessages
                 $"Found {actions.Count} action with code {actionCode}. One action is required.");
             var actionId = actions.Single();
 
-            var action = portal.OpenTypedItem<OblaTec.BusinessSuite.ExternalInputAction>(actionId, ExternalInputAction.Id, BusinessItem.OpenStyle.IsNormal);
+            var action = portal.OpenTypedItem<OblaTec.BusinessSuite.ExternalInputAction>(actionId, ExternalInputAction.Id, BusinessItem.OpenStyle.Normal);
 
             try
             {

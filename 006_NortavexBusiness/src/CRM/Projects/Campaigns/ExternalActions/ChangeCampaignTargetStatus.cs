@@ -5,7 +5,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BusinessSuite;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 
 namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 {
@@ -43,7 +43,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 				throw new InvalidOperationException("Cannot execute [ChangeCampaignTargetStatus] action. Status id has a wrong business object type.");
 			}
 
-			var target = portal.OpenTypedItem<Projects.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.DoNotLock);
+			var target = portal.OpenTypedItem<Projects.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
 
 			try
 			{

@@ -5,7 +5,7 @@ using System.Web;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BusinessSuite;
-using Nortavex.Business.Constants.Projects;
+using static Nortavex.Business.Constants.Projects;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
@@ -44,7 +44,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 		{
 			long targetItemId = biItem.Properties["Activity_Item_ID"].ValueAsInt64;
 
-			var target = biItem.OpenTypedItem<Projects.CampaignTarget>(targetItemId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.ReadOnly);
+			var target = biItem.OpenTypedItem<Projects.CampaignTarget>(targetItemId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.OpenReadOnly);
 
 			try
 			{

@@ -1,6 +1,5 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.CSObjects;
 using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
@@ -10,7 +9,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using System.Windows.Forms;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Validations;
 using Nortavex.Common.Payments;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews.Finances;
@@ -119,7 +117,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Finances
                     return string.Format(dataItem.CompanyCurrency + " " + value);
                 },
                 OpenReceivablesIcon = BusinessItem.Portal.Images.GetImage("MenuMoreV",
-                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.MatchExact),
+                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.Exact),
                 PayableLabelColDataFunc = x => BusinessItem.Portal.Translation.GetTranslationText("Widgets.Finance.PaymentsLabel"),
                 PayableValueColDataFunc = x =>
                 {
@@ -128,9 +126,9 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Finances
                     return string.Format(dataItem.CompanyCurrency + " " + value);
                 },
                 OpenPayableIcon = BusinessItem.Portal.Images.GetImage("MenuMoreV",
-                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.MatchExact),
+                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.Exact),
                 FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter",
-                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.MatchExact),
+                     new System.Drawing.Size(16, 16), ImageCache.MatchingRule.Exact),
                 ColCaptionFont = new Font(BusinessItem.Application.CurrentStyle.FontName, 24, FontStyle.Bold, GraphicsUnit.Point),
                 ValueColumnsPaddings = new Padding(0, 0, 0, 10),
                 GetWidgetSettingsFunc = () => GetWidgetSettings<ReceivablesPaymentsSettingsInfo>(WidgetSettingsKey),

@@ -1,10 +1,8 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Scripting;
-using OblaTec.BW2Browser.Search.SearchBO;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Activities;
-using Nortavex.Business.Constants.Organization;
+using static Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Organization;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
@@ -17,7 +15,6 @@ using System.Data;
 using System.Drawing;
 using System.Linq;
 using System.Threading.Tasks;
-using Nortavex.Common.Reports;
 using OblaTec.BusinessSuite;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
@@ -97,20 +94,20 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
                 ItemActions = new Dictionary<CaptionInfo, Func<IInteractive, MyAppointmentsItemInfo, Task>>
                 {
                     { new CaptionInfo(){Text = remindInTime,
-                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("AdmReminder", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Strict)},
+                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("AdmReminder", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
                                 RemindItem },
                     { new CaptionInfo(){Text = BusinessItem.Portal.Translation.GetTranslationText("MarkAsComplete"),
-                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Strict)},
+                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
                                 FinishItem }
                 },
                 CreateCallAction = CreateItem,
                 CreateCallCaption = new CaptionInfo
                 {
                     Text = string.Empty,
-                    Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetAddItem", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Strict)
+                    Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetAddItem", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)
                 },
-                FilterIcon = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetFilter", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Strict),
-                ContextButtonImage = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("MenuMoreV", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Strict),
+                FilterIcon = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetFilter", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact),
+                ContextButtonImage = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("MenuMoreV", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact),
                 AbsenceBOID = Business.Constants.Organization.Objects.Absence.Id,
                 GetWidgetSettingsFunc = () => this.GetWidgetSettings<MyAppointmentsSettingsInfo>(WidgetSettingsKey),
                 SaveWidgetSettingsAction = (settObj) => this.SaveWidgetSettings(settObj, WidgetSettingsKey)

@@ -1,9 +1,8 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.Scripting;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.CustomerServices;
-using Nortavex.Business.Constants.Organization;
+using static Nortavex.Business.Constants.CustomerServices;
+using static Nortavex.Business.Constants.Organization;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews;
 using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
@@ -22,8 +21,8 @@ using ReasonType = Nortavex.Controls.ResourceDisposition.TimeReasonType;
 using ViewReasonType = Nortavex.Controls.Explorer.DesktopItemViews.Organizer.TimeReasonType;
 using PeriodInfo = Nortavex.Controls.ResourceDisposition.TimePeriodInfo;
 using ViewPeriodInfo = Nortavex.Controls.Explorer.DesktopItemViews.Organizer.TimePeriodInfo;
-using Nortavex.Common.Reports;
 using OblaTec.BusinessSuite;
+using Task = System.Threading.Tasks.Task;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
 {
@@ -111,19 +110,19 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
                 ItemActions = new Dictionary<CaptionInfo, Func<IInteractive, MyTimeRecordsItemInfo, Task>>
                 {
                     { new CaptionInfo(){Text = BusinessItem.Portal.Translation.GetTranslationText("RemindIn15Minutes"),
-                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Strict)},
+                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
                                 RemindItem },
                     { new CaptionInfo(){Text = BusinessItem.Portal.Translation.GetTranslationText("MarkAsComplete"),
-                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Strict)},
+                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
                                 FinishItem }
                 },
                 CreateCallAction = CreateItem,
                 CreateCallCaption = new CaptionInfo
                 {
                     Text = string.Empty,
-                    Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Strict)
+                    Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)
                 },
-                FilterIcon = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Strict),
+                FilterIcon = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact),
                 DoneStyle = new StyleInfo(skin),
                 ScheduledStyle = new StyleInfo(skin),
                 PausedStyle = new StyleInfo(skin),

@@ -1,14 +1,13 @@
 using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
 using Nortavex.Controls.Explorer.NotificationCenter;
 using Nortavex.Controls.Explorer.NotificationCenter.Alerts;
 using Nortavex.Controls.Helpers;
 using Nortavex.Utils;
-using Nortavex.Controls.Base;
 
 namespace Nortavex.Business.Common.Explorer.NotificationCenter.Alerts;
 
