@@ -41,7 +41,7 @@ namespace Nortavex.Business.eBilling
         /// </summary>
         public EBillInvoice GetInvoice(long companyId, string identifier)
         {
-            using (OblaTec.BW2Browser.Tools.Table ResultsTable = m_Portal.GetTableNoCacheUpdate("SELECT * FROM [terpEBillServiceInvoices] WHERE [EBillServiceInvoice_Identifier] = " + BW2GlobalModule.CDBStr(identifier) + " AND [EBillServiceInvoice_Biller_Company_ID] = " + BW2GlobalModule.CDBStr(companyId)))
+            OblaTec.BW2Browser.Tools.Table ResultsTable = m_Portal.GetTableNoCacheUpdate("SELECT * FROM [terpEBillServiceInvoices] WHERE [EBillServiceInvoice_Identifier] = " + BW2GlobalModule.CDBStr(identifier) + " AND [EBillServiceInvoice_Biller_Company_ID] = " + BW2GlobalModule.CDBStr(companyId));
             {
                 if (0 == ResultsTable.RowCount)
                 {
@@ -125,7 +125,7 @@ namespace Nortavex.Business.eBilling
                 }
                 // Posted inside the same script, so the update event only goes out if the insert
                 // commits.
-                m_Portal.PostServerEvent(dbScript, ServerEventEnum.BusinessObjectUpdated, invoiceData.invoiceID, m_Portal.GetItemBOID(invoiceData.invoiceID), OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, long.MaxValue, "", "");
+                m_Portal.PostServerEvent(dbScript, ServerEventEnum.UpdateEvent, invoiceData.invoiceID, m_Portal.GetItemBOID(invoiceData.invoiceID), OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, long.MaxValue, "", "");
 
                 dbScript.Execute();
             }
@@ -186,7 +186,7 @@ namespace Nortavex.Business.eBilling
                         dbScript.AddSQL("UPDATE [terpEBillServiceInvoices] SET [EBillServiceInvoice_Identifier] = @1, [EBillServiceInvoice_SalesDocument_ID] = @2, [EBillServiceInvoice_Biller_Company_ID] = @3, [EBillServiceInvoice_Status] = @4, [EBillServiceInvoice_ResponseData] = @5, [EBillServiceInvoice_ResponseDate] = @6" + dateSql
                             + " WHERE [EBillServiceInvoice_Identifier] = " + BW2GlobalModule.CDBStr(identifier) + " AND [EBillServiceInvoice_Biller_Company_ID] = " + BW2GlobalModule.CDBStr(companyId), sqlValues);
                     }
-                    m_Portal.PostServerEvent(dbScript, ServerEventEnum.BusinessObjectUpdated, newData.invoiceID, m_Portal.GetItemBOID(newData.invoiceID), OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, long.MaxValue, "", "");
+                    m_Portal.PostServerEvent(dbScript, ServerEventEnum.UpdateEvent, newData.invoiceID, m_Portal.GetItemBOID(newData.invoiceID), OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, long.MaxValue, "", "");
 
                     dbScript.Execute();
                 }
@@ -209,7 +209,7 @@ namespace Nortavex.Business.eBilling
                     " WHERE [EBillServiceInvoice_Identifier] = " + BW2GlobalModule.CDBStr(identifier) + " AND [EBillServiceInvoice_Biller_Company_ID] = " + BW2GlobalModule.CDBStr(companyId), (byte)newStatus);
                 // The sales document id is passed as a subquery string instead of a number, and it
                 // filters by identifier only, not by company.
-                m_Portal.PostServerEvent(dbScript, ServerEventEnum.BusinessObjectUpdated, "(SELECT [EBillServiceInvoice_SalesDocument_ID] FROM [terpEBillServiceInvoices] WHERE [EBillServiceInvoice_Identifier]=" + BW2GlobalModule.CDBStr(identifier) + ")", m_Portal.GetItemIDbyGUID("7265CC81-E817-4790-A3EB-3A7A048498CE").ToString(), OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, long.MaxValue, "", "");
+                m_Portal.PostServerEvent(dbScript, ServerEventEnum.UpdateEvent, "(SELECT [EBillServiceInvoice_SalesDocument_ID] FROM [terpEBillServiceInvoices] WHERE [EBillServiceInvoice_Identifier]=" + BW2GlobalModule.CDBStr(identifier) + ")", m_Portal.GetItemIDbyGUID("7265CC81-E817-4790-A3EB-3A7A048498CE").ToString(), OblaTec.BW2Browser.Portal.CurrentInstance.User.ID, long.MaxValue, "", "");
 
                 dbScript.Execute();
             }
@@ -220,14 +220,14 @@ namespace Nortavex.Business.eBilling
             // The latest row per sales document is the one with the highest
             // EBillServiceInvoice_ID, not the latest date. The ids are joined straight into the IN
             // list, so an empty array gives "in ()", which is not valid SQL.
-            using (OblaTec.BW2Browser.Tools.Table ResultsTable = m_Portal.GetTableNoCacheUpdate("select E.EBillServiceInvoice_SalesDocument_ID, EBillServiceInvoice_Status" +
+            OblaTec.BW2Browser.Tools.Table ResultsTable = m_Portal.GetTableNoCacheUpdate("select E.EBillServiceInvoice_SalesDocument_ID, EBillServiceInvoice_Status" +
                 " FROM terpEBillServiceInvoices E" +
                 " INNER JOIN (" +
                         " SELECT EBillServiceInvoice_SalesDocument_ID, MAX(EBillServiceInvoice_ID) AS EBillServiceInvoice_ID" +
                         " FROM terpEBillServiceInvoices GROUP BY EBillServiceInvoice_SalesDocument_ID" +
                 " ) viewEBillServiceInvoices ON viewEBillServiceInvoices.EBillServiceInvoice_ID = E.EBillServiceInvoice_ID" +
                 " WHERE E.EBillServiceInvoice_SalesDocument_ID in (" + String.Join(", ", invoiceIds) + ")"
-                + " AND [EBillServiceInvoice_Biller_Company_ID] = " + BW2GlobalModule.CDBStr(companyId)))
+                + " AND [EBillServiceInvoice_Biller_Company_ID] = " + BW2GlobalModule.CDBStr(companyId));
             {
                 var results = new Dictionary<long, InvoiceStatus>(ResultsTable.RowCount);
                 for (var i = 0; i < ResultsTable.RowCount; i++)

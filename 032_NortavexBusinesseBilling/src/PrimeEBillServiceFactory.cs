@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Globalization;
 using System.Xml;
-using BW2Client;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
@@ -26,7 +25,7 @@ namespace Nortavex.Business.eBilling
     {
         private Dictionary<string, EBillService> EBillServices { get; set; }
         private readonly Portal portal;
-        private Tools.INotificationService notificationService;
+        private INotificationService notificationService;
 
         public PrimeEBillServiceFactory(Portal portal)
         {
@@ -34,7 +33,7 @@ namespace Nortavex.Business.eBilling
             // Hooking the start item's Closing event lets the factory ask before the application
             // closes while uploads are still running.
             portal.Application.StartItem.Closing += WaitToFinishAllAsyncRequests;
-            this.notificationService = ContainerFactory.GetItem<Tools.INotificationService>(null);
+            this.notificationService = ContainerFactory.GetItem<INotificationService>(null);
             this.portal = portal;
         }
 
