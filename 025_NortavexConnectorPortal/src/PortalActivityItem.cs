@@ -1,4 +1,4 @@
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 
 namespace Nortavex.Connector.Portal
 {
@@ -108,9 +108,9 @@ namespace Nortavex.Connector.Portal
         {
             // A priority of 0 (unset) counts as Normal. High and VeryHigh both map to High, and
             // every other id maps to Low.
-            if (priorityId == Common.Dimensions.PriorityNormal.Id || priorityId == 0)
+            if (priorityId == Business.Constants.Common.Dimensions.PriorityNormal.Id || priorityId == 0)
                 return Connector.Portal.Importance.Normal;
-            if (priorityId == Common.Dimensions.PriorityHigh.Id || priorityId == Common.Dimensions.PriorityVeryHigh.Id)
+            if (priorityId == Business.Constants.Common.Dimensions.PriorityHigh.Id || priorityId == Business.Constants.Common.Dimensions.PriorityVeryHigh.Id)
                 return Connector.Portal.Importance.High;
             return Connector.Portal.Importance.Low;
         }
@@ -131,7 +131,7 @@ namespace Nortavex.Connector.Portal
         protected Sensitivity ParseSensitivity(long privateId)
         {
             // Team visibility is treated as Private as well. Everything else is Public.
-            if (privateId == Common.Dimensions.SecurityPrivate.Id || privateId == Common.Dimensions.SecurityTeam.Id)
+            if (privateId == Business.Constants.Common.Dimensions.SecurityPrivate.Id || privateId == Business.Constants.Common.Dimensions.SecurityTeam.Id)
                 return Connector.Portal.Sensitivity.Private;
             return Connector.Portal.Sensitivity.Public;
         }

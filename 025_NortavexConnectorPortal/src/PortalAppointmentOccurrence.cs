@@ -1,7 +1,7 @@
 using System;
 
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Connector.Portal

@@ -1,4 +1,4 @@
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.CRM.Activity;
 
 namespace Nortavex.Connector.Portal

@@ -1,5 +1,4 @@
 using System.Diagnostics;
-using Nortavex.Connector.Portal.Session;
 
 namespace Nortavex.Connector.Portal
 {

@@ -2,7 +2,6 @@ using System;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Utils;
 using Nortavex.Diagnostics;
-using Nortavex.Connector.Portal.Session;
 
 namespace Nortavex.Connector.Portal
 {
@@ -40,7 +39,7 @@ namespace Nortavex.Connector.Portal
         {
             get
             {
-                if (!this.Table.Columns.Exists("Recurrence_BOID"))
+                if (!this.Table.Columns["Recurrence_BOID"])
                 {
                     return this.GetLong("Activity_BOID");
                 }
@@ -53,7 +52,7 @@ namespace Nortavex.Connector.Portal
         {
             get
             {
-                if (!this.Table.Columns.Exists("Recurrence_ID"))
+                if (!this.Table.Columns["Recurrence_ID"])
                 {
                     return this.GetLong("Activity_ID");
                 }
@@ -66,7 +65,7 @@ namespace Nortavex.Connector.Portal
         {
             get
             {
-                if (!this.Table.Columns.Exists("Recurrence_Subject"))
+                if (!this.Table.Columns["Recurrence_Subject"])
                 {
                     return this.GetStringRemoveInvalidChars("Activity_Subject");
                 }

@@ -1,7 +1,7 @@
 using System;
 using System.Data;
 
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.CRM.Activity;
 using Nortavex.Business.Recurrence;
 

@@ -1,6 +1,5 @@
 using System;
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Connector.Portal.Session;
 using static Nortavex.Business.Constants.Activities.Objects;
 
 namespace Nortavex.Connector.Portal

@@ -1,7 +1,7 @@
 using JetBrains.Annotations;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Connector.Portal.Models;
 using Nortavex.ObjectModel;
 

@@ -1,6 +1,6 @@
 using System;
 using System.Diagnostics;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Connector.Portal.Models;
 
 namespace Nortavex.Connector.Portal.Models
