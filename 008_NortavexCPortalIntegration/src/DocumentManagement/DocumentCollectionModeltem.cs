@@ -1,4 +1,3 @@
-using Nortavex.CPortalIntegration.OpenAPIs;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement
 {

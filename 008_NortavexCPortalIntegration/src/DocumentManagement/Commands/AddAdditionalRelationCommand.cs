@@ -1,4 +1,4 @@
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {
@@ -9,7 +9,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 	public class AddAdditionalRelationCommand : AddAdditionalRelationsCommandBase
 	{
 		public AddAdditionalRelationCommand( DocumentOperations operations )
-			: base( operations, "DocumentAdditionalRelations", Common.Relations.AdditionalRelationGuidsWithRegistryValue )
+			: base( operations, "DocumentAdditionalRelations", Business.Constants.Common.Relations.AdditionalRelationGuidsWithRegistryValue )
 		{
 		}
 	}

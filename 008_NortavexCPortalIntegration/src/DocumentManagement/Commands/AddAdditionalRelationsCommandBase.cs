@@ -1,9 +1,8 @@
 #nullable enable
 using System;
 using System.Threading.Tasks;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.Business.Common;
-using OblaTec.BW2Browser.EventsArgs;
 using OblaTec.BW2Browser.Infos;
 using JetBrains.Annotations;
 

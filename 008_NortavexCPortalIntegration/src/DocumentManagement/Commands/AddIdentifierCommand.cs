@@ -1,4 +1,4 @@
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {
@@ -8,7 +8,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 	public class AddIdentifierCommand : AddAdditionalRelationsCommandBase
 	{
 		public AddIdentifierCommand( DocumentOperations operations )
-			: base( operations, "DocumentIdentifiers", Common.Relations.IdentifiersBOGuids )
+			: base( operations, "DocumentIdentifiers", Business.Constants.Common.Relations.IdentifiersBOGuids )
 		{
 		}
 	}

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
-using Nortavex.Business.CRM.Documents.Connector;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {
@@ -23,7 +22,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
             // PropertyChangeActionInfo entries appear to act as separators.
             if (isOwner)
             {
-                authorInfos.Add(new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Combo));
+                authorInfos.Add(new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache));
                 authorInfos.Add(new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo());
             }
 
@@ -31,10 +30,10 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
             // and the archive switch.
             ChildActionsData = new List<OblaTec.BW2Browser.Tools.PropertyChangeActionInfo>(authorInfos)
             {
-                 new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Action),
-                 new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Action),
+                 new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Priority_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension),
+                 new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Flag_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadActiveDimension),
                  new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo(),
-                 new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.Boolean)
+                 new OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Document_Archive", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None)
             };
         }
 

@@ -21,5 +21,9 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
             // Child actions are built once, at construction, against the document link object.
             ChildActionsData = additionalRelationController.GetRemoveMultiItemRelationActionsData(additionalRelationGuid, Constants.DocumentManagement.Objects.DocumentLink.Guid);
         }
+
+        // Its child actions are chosen in a submenu; the menu itself is never run.
+        public override System.Threading.Tasks.Task Execute(CommandExecutionParameters executionParameters) =>
+            throw new System.InvalidOperationException("Command with child actions can not be executed");
     }
 }

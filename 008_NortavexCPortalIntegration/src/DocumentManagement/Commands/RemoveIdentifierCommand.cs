@@ -1,5 +1,5 @@
 using Nortavex.Business;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {

@@ -1,5 +1,4 @@
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.DataService;
 using Nortavex.Business;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
@@ -27,5 +26,9 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
             }
             Enabled = operations.HasFlag(DocumentOperations.View);
         }
+
+        // Its child actions are chosen in a submenu; the menu itself is never run.
+        public override System.Threading.Tasks.Task Execute(CommandExecutionParameters executionParameters) =>
+            throw new System.InvalidOperationException("Command with child actions can not be executed");
     }
 }

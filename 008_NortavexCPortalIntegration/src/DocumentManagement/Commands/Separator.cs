@@ -1,6 +1,5 @@
 using System;
 using System.Threading.Tasks;
-using Nortavex.Business.CRM.Documents.Connector;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {

@@ -1,5 +1,5 @@
 using System;
-using Nortavex.Business.Constants.DocumentManagement;
+using static Nortavex.Business.Constants.DocumentManagement;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Services
 {

@@ -11,7 +11,6 @@ using OblaTec.BW2Browser.Tools.OfficeIntegration.Word;
 using OblaTec.BW2Global;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.Documents;
-using Nortavex.BW2Client.Utils;
 using Nortavex.Utils;
 using Document = OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Document;
 using AccessMethod = OblaTec.BW2Browser.Tools.OfficeIntegration.AccessMethod;
@@ -145,7 +144,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
             String errorMessage = String.Empty;
             try
             {
-                document = new Document(portal, filePath, AccessMethod.OpenInstance);
+                document = new Document(portal, filePath, AccessMethod.Open);
                 serialLetterDocumentService.LinkDocumentInfos(document, filePath);
                 // If the document should be opened for printing: print and close it
                 if (String.Equals(verb, "print", StringComparison.InvariantCultureIgnoreCase))
@@ -153,7 +152,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
                     document.Print();
                     // A printed letter is closed without saving so the merge result does not
                     // overwrite the file.
-                    document.Close(saveFirst: false);
+                    document.Close(SaveChanges: false);
                 }
                 else
                 {
@@ -166,7 +165,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
                 portal.Trace.Log(ex);
                 // The raw Word message is shown only when Word is installed; otherwise a
                 // translated "open failed" text replaces it.
-                if (Application.WordInstalled)
+                if (OblaTec.BW2Browser.Tools.OfficeIntegration.Word.Application.WordInstalled)
                 {
                     errorMessage = ex.Message;
                 }
@@ -181,7 +180,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
                 // shown Word window stays open for the user.
                 if (!errorMessage.IsEmpty())
                 {
-                    document?.Close(saveFirst: false);
+                    document?.Close(SaveChanges: false);
                     portal.GetInteractive<IInteractive>()
                         .ShowInformation(new ShowInformationInfo
                         {
@@ -206,13 +205,9 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
             switch (level)
             {
                 case 1:
-                    throw new BW2SecurityException(translationService.GetTranslationByKey("FileAccessBlockedFor"))
-                    {
-                        TranslationItem =
-                        {
-                            ["Filename"] = fullFileName
-                        }
-                    };
+                    var blockedException = new BW2SecurityException(translationService.GetTranslationByKey("FileAccessBlockedFor"));
+                    blockedException.set_TranslationItem("Filename", fullFileName);
+                    throw blockedException;
                 case 2:
                     var replaceTable = new Dictionary<String, Object>(StringComparer.InvariantCultureIgnoreCase)
                     {
@@ -233,13 +228,8 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
                     // Only Cancel denies access; any other answer counts as consent to continue.
                     if (answer == OkCancelResult.Cancel)
                     {
-                        BW2SecurityException securityException = new BW2SecurityException(translationService.GetTranslationByKey("FileAccessBlockedFor"))
-                        {
-                            TranslationItem =
-                            {
-                                ["Filename"] = fullFileName
-                            }
-                        };
+                        BW2SecurityException securityException = new BW2SecurityException(translationService.GetTranslationByKey("FileAccessBlockedFor"));
+                        securityException.set_TranslationItem("Filename", fullFileName);
                         // The security exception is wrapped as the inner exception, so callers can
                         // tell a user's refusal from an outright block.
                         throw new BW2CancelledException(translationService.GetTranslationByKey("UserDeniedAccess"), securityException);
