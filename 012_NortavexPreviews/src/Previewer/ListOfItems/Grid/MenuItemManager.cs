@@ -18,7 +18,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
         {
             // The object-actions submenu is reused if it exists and cleared before refilling, so
             // actions from the previously shown item do not pile up.
-            MenuItem customMenuItems = rootMenuItem.KeyExists(ObjectActionsMenuItemName) ? rootMenuItem[ObjectActionsMenuItemName] : rootMenuItem.Add(ObjectActionsMenuItemName, "GridObjectActions", string.Empty, string.Empty);
+            MenuItem customMenuItems = rootMenuItem.get_KeyExists(ObjectActionsMenuItemName) ? rootMenuItem.get_Item(ObjectActionsMenuItemName) : rootMenuItem.Add(ObjectActionsMenuItemName, "GridObjectActions", string.Empty, string.Empty);
 
             customMenuItems.Clear();
 
