@@ -1,15 +1,11 @@
 using System;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Database;
-using KBSoft.ProgressReporting;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.Form;
 using OblaTec.BW2Browser.Forms;
 using System.Data.SqlClient;
 using Nortavex.Connectivity.DataImport;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.BusinessObjects.Table;
-using Nortavex.Connectivity.DataImport.Gateways;
 namespace Nortavex.Connectivity.DataImport
 {
     //https://www.oblatec.com/api/index.html?page=program_sample_configurationXmlEditor.htm&tocpath=Integration%20SDK%7CCode%20Samples%7CConfiguration%20XML%7C_____4
@@ -24,7 +20,7 @@ namespace Nortavex.Connectivity.DataImport
             base.OnCreate();
 
             // The property name must match the key used by both ConfigurationXml accessors.
-            base.Properties.Add("Runtime_ConfigurationXml", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Text);
+            base.Properties.Add("Runtime_ConfigurationXml", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal);
         }
 
         public String ConfigurationXml
