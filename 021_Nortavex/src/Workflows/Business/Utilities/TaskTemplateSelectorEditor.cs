@@ -1,7 +1,6 @@
 using System.Activities.Presentation.PropertyEditing;
 
 using Nortavex.Workflows.Controls;
-using Nortavex.Shared.Classes;
 
 using OblaTec.BW2Browser;
 
