@@ -1,9 +1,11 @@
 // Stand-in for DevExpress.XtraBars.BarItem (no registry serves DevExpress): a command of a
-// ribbon or status bar. Each place that shows the item (a link) gets a WinForms control or tool
-// strip item from it, which follows the item's caption, image, Enabled and Visibility.
+// ribbon, bar, status bar or popup menu. Each place that shows the item holds a BarItemLink;
+// the WinForms control or tool strip item made for a link follows the item's caption, image,
+// Enabled and Visibility.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.Drawing;
 
 namespace DevExpress.XtraBars
 {
@@ -19,9 +21,27 @@ namespace DevExpress.XtraBars
             ImageOptions.Changed += (s, e) => UpdateLinks();
         }
 
+        public BarItem(BarManager manager, string caption)
+            : this()
+        {
+            this.caption = caption;
+            manager?.Items.Add(this);
+        }
+
         public event ItemClickEventHandler ItemClick;
 
         public int Id { get; set; }
+
+        public string Name { get; set; }
+
+        public object Tag { get; set; }
+
+        public string Hint { get; set; }
+
+        public BarManager Manager { get; set; }
+
+        /// <summary>The links that show this item, one for each collection it was added to.</summary>
+        public BarItemLinks Links { get; } = new BarItemLinks();
 
         public string Caption
         {
@@ -57,6 +77,18 @@ namespace DevExpress.XtraBars
 
         public BarItemImageOptions ImageOptions { get; } = new BarItemImageOptions();
 
+        public Image Glyph
+        {
+            get => ImageOptions.Image;
+            set => ImageOptions.Image = value;
+        }
+
+        public Image LargeGlyph
+        {
+            get => ImageOptions.LargeImage;
+            set => ImageOptions.LargeImage = value;
+        }
+
         /// <summary>Shown on the ribbon and in menus; Never hides every link.</summary>
         internal bool IsVisible => visibility != BarItemVisibility.Never;
 
@@ -65,6 +97,7 @@ namespace DevExpress.XtraBars
         {
             if (enabled)
             {
+                OnClick();
                 ItemClick?.Invoke(this, new ItemClickEventArgs(this));
             }
         }
@@ -76,12 +109,36 @@ namespace DevExpress.XtraBars
             update();
         }
 
-        private void UpdateLinks()
+        internal virtual void OnClick()
         {
-            foreach (var update in linkUpdates)
+        }
+
+        protected void UpdateLinks()
+        {
+            foreach (var update in linkUpdates.ToArray())
             {
                 update();
             }
         }
+
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing)
+            {
+                while (Links.Count > 0)
+                {
+                    Links[0].Links.Remove(Links[0]);
+                }
+
+                linkUpdates.Clear();
+            }
+
+            base.Dispose(disposing);
+        }
+    }
+
+    /// <summary>The links of one item (BarItem.Links).</summary>
+    public class BarItemLinks : System.Collections.ObjectModel.Collection<BarItemLink>
+    {
     }
 }

@@ -1,28 +1,42 @@
 // Stand-in for DevExpress.XtraBars.BarItemLinkCollection (no registry serves DevExpress): the
-// items a ribbon group or status bar shows, in order; the owner is told of each one added.
+// links a ribbon group, bar, popup menu or status bar shows, in order; the owner is told of each
+// change and shows the links again.
 using System;
+using System.Collections;
 using System.Collections.Generic;
 
 namespace DevExpress.XtraBars
 {
-    public class BarItemLinkCollection
+    public class BarItemLinkCollection : ReadOnlyCollectionBase, IEnumerable<BarItemLink>
     {
-        private readonly List<BarItem> items = new List<BarItem>();
-        private readonly Action<BarItem> added;
+        private readonly Action<BarItemLink> added;
+        private readonly Action<System.ComponentModel.CollectionChangeEventArgs> changed;
 
-        internal BarItemLinkCollection(Action<BarItem> added)
+        public BarItemLinkCollection()
         {
-            this.added = added;
         }
 
-        public int Count => items.Count;
-
-        public BarItem this[int index] => items[index];
-
-        public void Add(BarItem item)
+        internal BarItemLinkCollection(Action<BarItemLink> added, Action<System.ComponentModel.CollectionChangeEventArgs> changed = null)
         {
-            items.Add(item);
-            added(item);
+            this.added = added;
+            this.changed = changed;
+        }
+
+        public BarItemLink this[int index] => (BarItemLink)InnerList[index];
+
+        public BarItemLink Add(BarItem item)
+        {
+            return Insert(Count, item);
+        }
+
+        public BarItemLink Insert(int index, BarItem item)
+        {
+            var link = item is BarButtonItem ? new BarButtonItemLink(item, this) : new BarItemLink(item, this);
+            InnerList.Insert(index, link);
+            item.Links.Add(link);
+            added?.Invoke(link);
+            Changed(System.ComponentModel.CollectionChangeAction.Add, link);
+            return link;
         }
 
         public void AddRange(BarItem[] items)
@@ -32,5 +46,60 @@ namespace DevExpress.XtraBars
                 Add(item);
             }
         }
+
+        public void Remove(BarItemLink link)
+        {
+            if (link == null || !InnerList.Contains(link))
+            {
+                return;
+            }
+
+            InnerList.Remove(link);
+            link.Item.Links.Remove(link);
+            link.Links = null;
+            Changed(System.ComponentModel.CollectionChangeAction.Remove, link);
+        }
+
+        /// <summary>Removes the item's link from this collection.</summary>
+        public void Remove(BarItem item)
+        {
+            foreach (BarItemLink link in InnerList)
+            {
+                if (link.Item == item)
+                {
+                    Remove(link);
+                    return;
+                }
+            }
+        }
+
+        public void Clear()
+        {
+            while (Count > 0)
+            {
+                Remove(this[0]);
+            }
+        }
+
+        IEnumerator<BarItemLink> IEnumerable<BarItemLink>.GetEnumerator()
+        {
+            foreach (BarItemLink link in InnerList)
+            {
+                yield return link;
+            }
+        }
+
+        internal void Changed()
+        {
+            Changed(System.ComponentModel.CollectionChangeAction.Refresh, null);
+        }
+
+        private void Changed(System.ComponentModel.CollectionChangeAction action, BarItemLink link)
+        {
+            changed?.Invoke(new System.ComponentModel.CollectionChangeEventArgs(action, link));
+        }
     }
+
+    /// <summary>Told of each link added to or removed from a link collection.</summary>
+    public delegate void LinksChangedEventHandler(System.ComponentModel.CollectionChangeEventArgs e);
 }

@@ -1,10 +1,14 @@
 // Stand-in for DevExpress.XtraBars.Ribbon.RibbonControl (no registry serves DevExpress): a
-// WinForms Panel holding a TabControl, one tab a ribbon page. The application button, quick
-// access toolbar and customization menus of the original are not drawn, so their options are
-// kept for the caller only.
+// WinForms Panel holding a TabControl, one tab a visible ribbon page, and above it the quick
+// access toolbar and page header links as a ToolStrip. A click on any of its items raises the
+// ribbon's ItemClick. The application button and customization menus of the original are not
+// drawn, so their options are kept for the caller only; groups are not reduced when the ribbon
+// narrows, so the layout calculators of its view info only answer their callers.
+using System;
 using System.ComponentModel;
 using System.Windows.Forms;
 using DevExpress.Utils;
+using DevExpress.XtraBars.Ribbon.ViewInfo;
 using DevExpress.XtraEditors.Repository;
 
 namespace DevExpress.XtraBars.Ribbon
@@ -12,18 +16,36 @@ namespace DevExpress.XtraBars.Ribbon
     public class RibbonControl : Panel, ISupportInitialize
     {
         private const int RibbonHeight = 124;
+        private const int MinimizedHeight = 48;
 
         private readonly TabControl tabs;
+        private readonly ToolStrip toolStrip;
+        private RibbonViewInfo viewInfo;
+        private bool minimized;
 
         public RibbonControl()
         {
             Height = RibbonHeight;
             tabs = new TabControl { Dock = DockStyle.Fill };
+            toolStrip = new ToolStrip { Dock = DockStyle.Top, GripStyle = ToolStripGripStyle.Hidden, Visible = false };
             Controls.Add(tabs);
-            Pages = new RibbonPageCollection(page => tabs.TabPages.Add(page.TabPage));
+            Controls.Add(toolStrip);
+            Pages = new RibbonPageCollection(ShowPages);
+            Items = new RibbonBarItems(this);
+            Toolbar = new RibbonQuickAccessToolbar(this, ShowToolStrip);
+            PageHeaderItemLinks = new BarItemLinkCollection(null, e => ShowToolStrip());
+            ExpandCollapseItem = new BarButtonItem { Caption = "Minimize the ribbon" };
+            ExpandCollapseItem.ItemClick += (s, e) => Minimized = !Minimized;
+            tabs.SelectedIndexChanged += (s, e) => SelectedPageChanged?.Invoke(this, EventArgs.Empty);
         }
 
-        public RibbonBarItems Items { get; } = new RibbonBarItems();
+        public event ItemClickEventHandler ItemClick;
+
+        public event RibbonCustomizationMenuEventHandler ShowCustomizationMenu;
+
+        public event EventHandler SelectedPageChanged;
+
+        public RibbonBarItems Items { get; }
 
         public RibbonBarManager Manager { get; } = new RibbonBarManager();
 
@@ -32,6 +54,19 @@ namespace DevExpress.XtraBars.Ribbon
         public RibbonPageCollection Pages { get; }
 
         public RibbonStatusBar StatusBar { get; set; }
+
+        public RibbonQuickAccessToolbar Toolbar { get; }
+
+        /// <summary>Links shown at the right of the page headers.</summary>
+        public BarItemLinkCollection PageHeaderItemLinks { get; }
+
+        public BarItem ExpandCollapseItem { get; }
+
+        public int MaxItemId { get; set; }
+
+        public bool AutoSizeItems { get; set; } = true;
+
+        public RibbonControlStyle RibbonStyle { get; set; }
 
         public RibbonCustomizationFormOptions OptionsCustomizationForm { get; } = new RibbonCustomizationFormOptions();
 
@@ -47,6 +82,32 @@ namespace DevExpress.XtraBars.Ribbon
 
         public RibbonQuickAccessToolbarLocation ToolbarLocation { get; set; } = RibbonQuickAccessToolbarLocation.Default;
 
+        /// <summary>A minimized ribbon shows its page headers only.</summary>
+        public bool Minimized
+        {
+            get => minimized;
+            set
+            {
+                minimized = value;
+                Height = value ? MinimizedHeight : RibbonHeight;
+            }
+        }
+
+        public RibbonPage SelectedPage
+        {
+            get => tabs.SelectedTab == null ? null : FindPage(tabs.SelectedTab);
+            set
+            {
+                if (value != null && tabs.TabPages.Contains(value.TabPage))
+                {
+                    tabs.SelectedTab = value.TabPage;
+                }
+            }
+        }
+
+        /// <summary>The ribbon's layout information, made by CreateViewInfo.</summary>
+        public RibbonViewInfo ViewInfo => viewInfo ?? (viewInfo = CreateViewInfo());
+
         public void BeginInit()
         {
             SuspendLayout();
@@ -56,5 +117,137 @@ namespace DevExpress.XtraBars.Ribbon
         {
             ResumeLayout(true);
         }
+
+        /// <summary>Applies the layout of the customization form.</summary>
+        public void ApplyCustomization(RibbonCustomizationModel model)
+        {
+            ApplyCustomizationSettings(model);
+            ShowPages();
+        }
+
+        protected virtual RibbonViewInfo CreateViewInfo()
+        {
+            return new RibbonViewInfo(this);
+        }
+
+        protected virtual void ApplyCustomizationSettings(RibbonCustomizationModel model)
+        {
+        }
+
+        /// <summary>Raises ShowCustomizationMenu with the menu the ribbon would show.</summary>
+        protected internal void RaiseShowCustomizationMenu(RibbonCustomizationMenuEventArgs e)
+        {
+            ShowCustomizationMenu?.Invoke(this, e);
+        }
+
+        internal void OnItemClick(BarItem item)
+        {
+            ItemClick?.Invoke(this, new ItemClickEventArgs(item));
+        }
+
+        private RibbonPage FindPage(TabPage tabPage)
+        {
+            foreach (var page in Pages)
+            {
+                if (page.TabPage == tabPage)
+                {
+                    return page;
+                }
+            }
+
+            return null;
+        }
+
+        private void ShowPages()
+        {
+            var selected = tabs.SelectedTab;
+            tabs.TabPages.Clear();
+            foreach (var page in Pages)
+            {
+                page.VisibleChanged = ShowPages;
+                if (page.Visible)
+                {
+                    tabs.TabPages.Add(page.TabPage);
+                }
+            }
+
+            if (selected != null && tabs.TabPages.Contains(selected))
+            {
+                tabs.SelectedTab = selected;
+            }
+        }
+
+        private void ShowToolStrip()
+        {
+            foreach (ToolStripItem old in toolStrip.Items)
+            {
+                old.Dispose();
+            }
+
+            toolStrip.Items.Clear();
+            AddToolStripLinks(Toolbar.ItemLinks, ToolStripItemAlignment.Left);
+            AddToolStripLinks(PageHeaderItemLinks, ToolStripItemAlignment.Right);
+            toolStrip.Visible = toolStrip.Items.Count > 0;
+        }
+
+        private void AddToolStripLinks(BarItemLinkCollection links, ToolStripItemAlignment alignment)
+        {
+            for (var i = 0; i < links.Count; i++)
+            {
+                var menuItem = BarItemMenu.CreateToolStripItem(links[i], RepositoryItems);
+                menuItem.Alignment = alignment;
+                toolStrip.Items.Add(menuItem);
+            }
+        }
+    }
+
+    public delegate void RibbonCustomizationMenuEventHandler(object sender, RibbonCustomizationMenuEventArgs e);
+
+    public class RibbonCustomizationMenuEventArgs : EventArgs
+    {
+        public RibbonCustomizationMenuEventArgs(PopupMenu customizationMenu)
+        {
+            CustomizationMenu = customizationMenu;
+        }
+
+        public PopupMenu CustomizationMenu { get; }
+    }
+
+    /// <summary>The pages, groups and items chosen in the ribbon customization form.</summary>
+    public class RibbonCustomizationModel
+    {
+    }
+
+    /// <summary>The quick access toolbar of a ribbon: links shown as a tool strip above the pages.</summary>
+    public class RibbonQuickAccessToolbar
+    {
+        internal RibbonQuickAccessToolbar(RibbonControl ribbon, Action changed)
+        {
+            Ribbon = ribbon;
+            ItemLinks = new BarItemLinkCollection(null, e =>
+            {
+                changed();
+                LinksChanged?.Invoke(e);
+            });
+        }
+
+        public event LinksChangedEventHandler LinksChanged;
+
+        public RibbonControl Ribbon { get; }
+
+        public BarItemLinkCollection ItemLinks { get; }
+
+        public bool ShowCustomizeItem { get; set; } = true;
+    }
+
+    public enum RibbonControlStyle
+    {
+        Default,
+        Office2007,
+        Office2010,
+        Office2013,
+        OfficeUniversal,
+        TabletOffice,
+        Office2019,
     }
 }

@@ -8,13 +8,20 @@ namespace DevExpress.XtraBars.Ribbon
     {
         private readonly FlowLayoutPanel groups;
 
+        public RibbonPage()
+            : this(null)
+        {
+        }
+
         public RibbonPage(string text)
         {
             TabPage = new TabPage(text) { Padding = new Padding(0) };
             groups = new FlowLayoutPanel { Dock = DockStyle.Fill, WrapContents = false, Margin = new Padding(0) };
             TabPage.Controls.Add(groups);
-            Groups = new RibbonPageGroupCollection(group => groups.Controls.Add(group.Panel));
+            Groups = new RibbonPageGroupCollection(ShowGroups);
         }
+
+        public string Name { get; set; }
 
         public string Text
         {
@@ -24,6 +31,42 @@ namespace DevExpress.XtraBars.Ribbon
 
         public RibbonPageGroupCollection Groups { get; }
 
+        private bool visible = true;
+
+        public bool Visible
+        {
+            get => visible;
+            set
+            {
+                visible = value;
+                VisibleChanged?.Invoke();
+            }
+        }
+
+        internal System.Action VisibleChanged { get; set; }
+
         internal TabPage TabPage { get; }
+
+        public RibbonPageGroup GetGroupByName(string name)
+        {
+            foreach (var group in Groups)
+            {
+                if (group.Name == name)
+                {
+                    return group;
+                }
+            }
+
+            return null;
+        }
+
+        private void ShowGroups()
+        {
+            groups.Controls.Clear();
+            foreach (var group in Groups)
+            {
+                groups.Controls.Add(group.Panel);
+            }
+        }
     }
 }

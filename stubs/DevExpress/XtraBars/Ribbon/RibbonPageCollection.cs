@@ -1,28 +1,48 @@
 // Stand-in for DevExpress.XtraBars.Ribbon.RibbonPageCollection (no registry serves DevExpress):
-// the pages of a ribbon, each a tab.
+// the pages of a ribbon, each a tab; the ribbon shows them again after each change.
 using System;
-using System.Collections.Generic;
+using System.Collections.ObjectModel;
 
 namespace DevExpress.XtraBars.Ribbon
 {
-    public class RibbonPageCollection
+    public class RibbonPageCollection : Collection<RibbonPage>
     {
-        private readonly List<RibbonPage> pages = new List<RibbonPage>();
-        private readonly Action<RibbonPage> added;
+        private readonly Action changed;
 
-        internal RibbonPageCollection(Action<RibbonPage> added)
+        internal RibbonPageCollection(Action changed)
         {
-            this.added = added;
+            this.changed = changed;
         }
 
-        public int Count => pages.Count;
-
-        public RibbonPage this[int index] => pages[index];
-
-        public void Add(RibbonPage page)
+        public RibbonPage GetPageByName(string name)
         {
-            pages.Add(page);
-            added(page);
+            foreach (var page in this)
+            {
+                if (page.Name == name)
+                {
+                    return page;
+                }
+            }
+
+            return null;
+        }
+
+        protected override void InsertItem(int index, RibbonPage item)
+        {
+            base.InsertItem(index, item);
+            changed();
+        }
+
+        protected override void RemoveItem(int index)
+        {
+            base.RemoveItem(index);
+            changed();
+        }
+
+        protected override void ClearItems()
+        {
+            base.ClearItems();
+            changed();
         }
     }
 }

@@ -1,6 +1,7 @@
 // Stand-in for DevExpress.XtraBars.Ribbon.RibbonPageGroup (no registry serves DevExpress): a
 // captioned group of large buttons on a ribbon page. Each linked item is a flat WinForms Button
-// with its large image above its caption; a click raises the item's ItemClick.
+// with its large image above its caption; a click raises the item's ItemClick. The buttons are
+// made again whenever the links change.
 using System.Drawing;
 using System.Windows.Forms;
 using DevExpress.XtraBars.Ribbon.Drawing;
@@ -14,6 +15,11 @@ namespace DevExpress.XtraBars.Ribbon
 
         private readonly FlowLayoutPanel buttons;
 
+        public RibbonPageGroup()
+            : this(null)
+        {
+        }
+
         public RibbonPageGroup(string text)
         {
             Text = text;
@@ -21,17 +27,49 @@ namespace DevExpress.XtraBars.Ribbon
             buttons = new FlowLayoutPanel { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, WrapContents = false, Location = new Point(2, 2), Margin = new Padding(0) };
             Panel.Controls.Add(buttons);
             Panel.Paint += (s, e) => RibbonPageGroupPainter.Draw(e.Graphics, Panel.ClientRectangle, Text, Panel.Font);
-            ItemLinks = new BarItemLinkCollection(AddButton);
+            ItemLinks = new RibbonPageGroupItemLinkCollection(e => ShowLinks());
         }
+
+        public string Name { get; set; }
 
         public string Text { get; set; }
 
-        public BarItemLinkCollection ItemLinks { get; }
+        public object Tag { get; set; }
+
+        public bool ShowCaptionButton { get; set; } = true;
+
+        public bool AllowMinimize { get; set; } = true;
+
+        public bool Visible
+        {
+            get => Panel.Visible;
+            set => Panel.Visible = value;
+        }
+
+        public RibbonPageGroupItemLinkCollection ItemLinks { get; }
 
         internal Panel Panel { get; }
 
-        private void AddButton(BarItem item)
+        private void ShowLinks()
         {
+            buttons.SuspendLayout();
+            foreach (Control old in buttons.Controls)
+            {
+                old.Dispose();
+            }
+
+            buttons.Controls.Clear();
+            for (var i = 0; i < ItemLinks.Count; i++)
+            {
+                buttons.Controls.Add(CreateButton(ItemLinks[i]));
+            }
+
+            buttons.ResumeLayout(true);
+        }
+
+        private Button CreateButton(BarItemLink link)
+        {
+            var item = link.Item;
             var button = new Button
             {
                 FlatStyle = FlatStyle.Flat,
@@ -45,14 +83,28 @@ namespace DevExpress.XtraBars.Ribbon
             button.Click += (s, e) => item.PerformClick();
             item.AddLink(() =>
             {
-                button.Text = item.Caption;
+                if (button.IsDisposed)
+                {
+                    return;
+                }
+
+                button.Text = link.Caption;
                 button.Image = item.ImageOptions.LargeImage ?? item.ImageOptions.Image;
                 button.Enabled = item.Enabled;
-                button.Visible = item.IsVisible;
-                var textWidth = TextRenderer.MeasureText(item.Caption ?? string.Empty, button.Font).Width + 12;
+                button.Visible = item.IsVisible && link.Visible;
+                var textWidth = TextRenderer.MeasureText(link.Caption ?? string.Empty, button.Font).Width + 12;
                 button.Width = System.Math.Max(ButtonMinWidth, textWidth);
             });
-            buttons.Controls.Add(button);
+            return button;
+        }
+    }
+
+    /// <summary>The links of a ribbon page group.</summary>
+    public class RibbonPageGroupItemLinkCollection : BarItemLinkCollection
+    {
+        internal RibbonPageGroupItemLinkCollection(System.Action<System.ComponentModel.CollectionChangeEventArgs> changed)
+            : base(null, changed)
+        {
         }
     }
 }

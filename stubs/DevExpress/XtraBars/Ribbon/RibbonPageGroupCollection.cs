@@ -1,28 +1,18 @@
 // Stand-in for DevExpress.XtraBars.Ribbon.RibbonPageGroupCollection (no registry serves
-// DevExpress): the groups of a ribbon page, left to right.
+// DevExpress): the groups of a ribbon page, left to right; the page shows them again after each
+// change.
 using System;
-using System.Collections.Generic;
+using System.Collections.ObjectModel;
 
 namespace DevExpress.XtraBars.Ribbon
 {
-    public class RibbonPageGroupCollection
+    public class RibbonPageGroupCollection : Collection<RibbonPageGroup>
     {
-        private readonly List<RibbonPageGroup> groups = new List<RibbonPageGroup>();
-        private readonly Action<RibbonPageGroup> added;
+        private readonly Action changed;
 
-        internal RibbonPageGroupCollection(Action<RibbonPageGroup> added)
+        internal RibbonPageGroupCollection(Action changed)
         {
-            this.added = added;
-        }
-
-        public int Count => groups.Count;
-
-        public RibbonPageGroup this[int index] => groups[index];
-
-        public void Add(RibbonPageGroup group)
-        {
-            groups.Add(group);
-            added(group);
+            this.changed = changed;
         }
 
         public void AddRange(RibbonPageGroup[] groups)
@@ -31,6 +21,24 @@ namespace DevExpress.XtraBars.Ribbon
             {
                 Add(group);
             }
+        }
+
+        protected override void InsertItem(int index, RibbonPageGroup item)
+        {
+            base.InsertItem(index, item);
+            changed();
+        }
+
+        protected override void RemoveItem(int index)
+        {
+            base.RemoveItem(index);
+            changed();
+        }
+
+        protected override void ClearItems()
+        {
+            base.ClearItems();
+            changed();
         }
     }
 }

@@ -13,7 +13,7 @@ namespace DevExpress.XtraBars.Ribbon
         {
             Dock = DockStyle.Bottom;
             SizingGrip = false;
-            ItemLinks = new BarItemLinkCollection(AddLink);
+            ItemLinks = new BarItemLinkCollection(link => AddLink(link.Item));
         }
 
         public RibbonControl Ribbon { get; set; }
@@ -75,12 +75,12 @@ namespace DevExpress.XtraBars.Ribbon
             var fill = 0;
             for (var i = 0; i < ItemLinks.Count && i < Items.Count; i++)
             {
-                if (!ItemLinks[i].IsVisible)
+                if (!ItemLinks[i].Item.IsVisible)
                 {
                     continue;
                 }
 
-                if (ItemLinks[i] is BarEditItem editItem && editItem.AutoFillWidth)
+                if (ItemLinks[i].Item is BarEditItem editItem && editItem.AutoFillWidth)
                 {
                     fill++;
                 }
@@ -98,7 +98,7 @@ namespace DevExpress.XtraBars.Ribbon
             var width = System.Math.Max(50, (ClientSize.Width - Padding.Horizontal - used - 8) / fill);
             for (var i = 0; i < ItemLinks.Count && i < Items.Count; i++)
             {
-                if (ItemLinks[i] is BarEditItem editItem && editItem.AutoFillWidth)
+                if (ItemLinks[i].Item is BarEditItem editItem && editItem.AutoFillWidth)
                 {
                     Items[i].AutoSize = false;
                     Items[i].Width = width;

@@ -1,0 +1,142 @@
+// Stand-in for DevExpress.XtraBars.Ribbon.ViewInfo (no registry serves DevExpress): the layout
+// information of a ribbon, its quick access toolbar and page groups. The stand-in ribbon shows
+// every group at full size, so a layout calculator reduces nothing unless a derived one says so.
+using System.Collections.Generic;
+
+namespace DevExpress.XtraBars.Ribbon.ViewInfo
+{
+    public class RibbonViewInfo
+    {
+        public RibbonViewInfo(RibbonControl ribbon)
+        {
+            Ribbon = ribbon;
+        }
+
+        public RibbonControl Ribbon { get; }
+
+        /// <summary>The toolbar's view info, with a view info for each of its links.</summary>
+        public RibbonQuickAccessToolbarViewInfo CreateToolbar()
+        {
+            var toolbar = CreateToolbarInfo();
+            toolbar.Calculate();
+            return toolbar;
+        }
+
+        /// <summary>How far each group of the page may be reduced (0: not at all).</summary>
+        public int[] CalcGroupReductions(RibbonPage page)
+        {
+            var result = new int[page.Groups.Count];
+            for (var i = 0; i < result.Length; i++)
+            {
+                result[i] = CreateGroupLayoutCalculator(new RibbonPageGroupViewInfo(this, page.Groups[i])).CalcReduce();
+            }
+
+            return result;
+        }
+
+        protected virtual RibbonQuickAccessToolbarViewInfo CreateToolbarInfo()
+        {
+            return new RibbonQuickAccessToolbarViewInfo(Ribbon.Toolbar);
+        }
+
+        protected virtual RibbonPageGroupLayoutCalculator CreateGroupLayoutCalculator(RibbonPageGroupViewInfo pageInfo)
+        {
+            return new RibbonPageGroupComplexLayoutCalculator(pageInfo);
+        }
+    }
+
+    public interface IRibbonGroupInfo
+    {
+        RibbonViewInfo ViewInfo { get; }
+
+        List<RibbonItemViewInfo> Items { get; }
+    }
+
+    public class RibbonPageGroupViewInfo : IRibbonGroupInfo
+    {
+        public RibbonPageGroupViewInfo(RibbonViewInfo viewInfo, RibbonPageGroup pageGroup)
+        {
+            ViewInfo = viewInfo;
+            PageGroup = pageGroup;
+            for (var i = 0; i < pageGroup.ItemLinks.Count; i++)
+            {
+                Items.Add(new RibbonItemViewInfo(pageGroup.ItemLinks[i]));
+            }
+        }
+
+        public RibbonViewInfo ViewInfo { get; }
+
+        public RibbonPageGroup PageGroup { get; }
+
+        public List<RibbonItemViewInfo> Items { get; } = new List<RibbonItemViewInfo>();
+    }
+
+    public class RibbonItemViewInfo
+    {
+        public RibbonItemViewInfo(BarItemLink link)
+        {
+            Link = link;
+        }
+
+        public BarItemLink Link { get; }
+
+        public RibbonItemStyles AllowedStyles { get; set; } = RibbonItemStyles.Default;
+    }
+
+    public class RibbonQuickAccessToolbarViewInfo
+    {
+        public RibbonQuickAccessToolbarViewInfo(RibbonQuickAccessToolbar toolbar)
+        {
+            Toolbar = toolbar;
+        }
+
+        public RibbonQuickAccessToolbar Toolbar { get; }
+
+        public List<RibbonItemViewInfo> Items { get; } = new List<RibbonItemViewInfo>();
+
+        internal void Calculate()
+        {
+            Items.Clear();
+            CreateItemsViewInfo();
+        }
+
+        protected virtual void CreateItemsViewInfo()
+        {
+            for (var i = 0; i < Toolbar.ItemLinks.Count; i++)
+            {
+                Items.Add(new RibbonItemViewInfo(Toolbar.ItemLinks[i]) { AllowedStyles = RibbonItemStyles.SmallWithoutText });
+            }
+        }
+    }
+
+    public abstract class RibbonPageGroupLayoutCalculator
+    {
+        protected RibbonPageGroupLayoutCalculator(IRibbonGroupInfo groupInfo)
+        {
+            GroupInfo = groupInfo;
+        }
+
+        public IRibbonGroupInfo GroupInfo { get; }
+
+        public RibbonViewInfo ViewInfo => GroupInfo.ViewInfo;
+
+        internal int CalcReduce()
+        {
+            return Reduce();
+        }
+
+        /// <summary>How many steps the group was reduced; the stand-in keeps groups at full size.</summary>
+        protected virtual int Reduce()
+        {
+            return 0;
+        }
+    }
+
+    public class RibbonPageGroupComplexLayoutCalculator : RibbonPageGroupLayoutCalculator
+    {
+        public RibbonPageGroupComplexLayoutCalculator(IRibbonGroupInfo groupInfo)
+            : base(groupInfo)
+        {
+        }
+    }
+}
