@@ -37,6 +37,13 @@ namespace DevExpress.XtraBars.Ribbon
             ExpandCollapseItem = new BarButtonItem { Caption = "Minimize the ribbon" };
             ExpandCollapseItem.ItemClick += (s, e) => Minimized = !Minimized;
             tabs.SelectedIndexChanged += (s, e) => SelectedPageChanged?.Invoke(this, EventArgs.Empty);
+            tabs.MouseUp += (s, e) =>
+            {
+                if (e.Button == MouseButtons.Right)
+                {
+                    ShowCustomizationMenuAt(tabs.PointToScreen(e.Location));
+                }
+            };
         }
 
         public event ItemClickEventHandler ItemClick;
@@ -44,6 +51,8 @@ namespace DevExpress.XtraBars.Ribbon
         public event RibbonCustomizationMenuEventHandler ShowCustomizationMenu;
 
         public event EventHandler SelectedPageChanged;
+
+        public event CustomizationFormShowingEventHandler CustomizationFormShowing;
 
         public RibbonBarItems Items { get; }
 
@@ -134,10 +143,33 @@ namespace DevExpress.XtraBars.Ribbon
         {
         }
 
-        /// <summary>Raises ShowCustomizationMenu with the menu the ribbon would show.</summary>
-        protected internal void RaiseShowCustomizationMenu(RibbonCustomizationMenuEventArgs e)
+        /// <summary>Opens the customization form (the one a CustomizationFormShowing handler gives).</summary>
+        public void ShowCustomizationForm()
         {
+            var e = new CustomizationFormShowingEventArgs(new RibbonCustomizationForm(this));
+            CustomizationFormShowing?.Invoke(this, e);
+            using (var form = e.CustomizationForm)
+            {
+                form?.ShowDialog(FindForm());
+            }
+        }
+
+        /// <summary>The right-click menu of the ribbon; ShowCustomizationMenu may change it.</summary>
+        private void ShowCustomizationMenuAt(System.Drawing.Point screenPoint)
+        {
+            var menu = new PopupMenu();
+            var customize = new BarButtonItem { Caption = "Customize the Ribbon..." };
+            customize.ItemClick += (s, e) => ShowCustomizationForm();
+            menu.AddItem(customize);
+            var minimize = new BarButtonItem { Caption = Minimized ? "Expand the Ribbon" : "Collapse the Ribbon" };
+            minimize.ItemClick += (s, e) => Minimized = !Minimized;
+            menu.AddItem(minimize);
+            var e = new RibbonCustomizationMenuEventArgs(menu, null);
             ShowCustomizationMenu?.Invoke(this, e);
+            if (e.ShowCustomizationMenu && menu.ItemLinks.Count > 0)
+            {
+                menu.ShowPopup(screenPoint);
+            }
         }
 
         internal void OnItemClick(BarItem item)
@@ -205,12 +237,19 @@ namespace DevExpress.XtraBars.Ribbon
 
     public class RibbonCustomizationMenuEventArgs : EventArgs
     {
-        public RibbonCustomizationMenuEventArgs(PopupMenu customizationMenu)
+        public RibbonCustomizationMenuEventArgs(PopupMenu customizationMenu, BarItemLink link)
         {
             CustomizationMenu = customizationMenu;
+            Link = link;
         }
 
         public PopupMenu CustomizationMenu { get; }
+
+        /// <summary>The link right-clicked (null for the page headers).</summary>
+        public BarItemLink Link { get; }
+
+        /// <summary>False keeps the menu closed.</summary>
+        public bool ShowCustomizationMenu { get; set; } = true;
     }
 
     /// <summary>The pages, groups and items chosen in the ribbon customization form.</summary>
