@@ -4,5 +4,13 @@ namespace DevExpress.XtraBars
 {
     public class BarButtonItem : BarItem
     {
+        public BarButtonItem()
+        {
+        }
+
+        public BarButtonItem(BarManager manager, string caption)
+            : base(manager, caption)
+        {
+        }
     }
 }

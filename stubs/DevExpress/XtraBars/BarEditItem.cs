@@ -7,6 +7,36 @@ namespace DevExpress.XtraBars
 {
     public class BarEditItem : BarItem
     {
+        public BarEditItem()
+        {
+        }
+
+        public BarEditItem(BarManager manager, RepositoryItem edit)
+            : base(manager, null)
+        {
+            Edit = edit;
+        }
+
+        /// <summary>The value the editor shows; EditValueChanged follows each change.</summary>
+        public object EditValue
+        {
+            get => editValue;
+            set
+            {
+                if (Equals(editValue, value))
+                {
+                    return;
+                }
+
+                editValue = value;
+                EditValueChanged?.Invoke(this, System.EventArgs.Empty);
+            }
+        }
+
+        public event System.EventHandler EditValueChanged;
+
+        private object editValue;
+
         public RepositoryItem Edit { get; set; }
 
         /// <summary>The editor takes the width the other links leave.</summary>

@@ -48,10 +48,13 @@ namespace DevExpress.XtraScheduler
 
         public object ResourceId { get; set; }
 
+        /// <summary>How much of the work is done, 0 to 100.</summary>
+        public int PercentComplete { get; set; }
+
         public CustomFieldCollection CustomFields { get; } = new CustomFieldCollection();
 
-        /// <summary>The data row the appointment was made from (null for one made in code).</summary>
-        public object RowHandle { get; internal set; }
+        /// <summary>The data row the appointment stands for (null unless set or made from a data source).</summary>
+        public object RowHandle { get; set; }
 
         public bool IsDisposed { get; private set; }
 
@@ -73,6 +76,42 @@ namespace DevExpress.XtraScheduler
             get => values.TryGetValue(name, out var value) ? value : null;
             set => values[name] = value;
         }
+    }
+
+    /// <summary>A row of a timeline or Gantt view; appointments name it by ResourceId.</summary>
+    public class Resource : IPersistentObject
+    {
+        public Resource(object id, string caption)
+        {
+            Id = id;
+            Caption = caption;
+        }
+
+        public object Id { get; set; }
+
+        public string Caption { get; set; }
+
+        public object ParentId { get; set; }
+
+        public object RowHandle { get; set; }
+
+        public bool Visible { get; set; } = true;
+
+        public bool IsDisposed => false;
+    }
+
+    /// <summary>Appointment DependentId starts after appointment ParentId ends.</summary>
+    public class AppointmentDependency
+    {
+        public AppointmentDependency(object parentId, object dependentId)
+        {
+            ParentId = parentId;
+            DependentId = dependentId;
+        }
+
+        public object ParentId { get; }
+
+        public object DependentId { get; }
     }
 
     public enum AppointmentType
@@ -115,6 +154,11 @@ namespace DevExpress.XtraScheduler
             return Start <= date && date < End;
         }
 
+        public bool Contains(TimeInterval interval)
+        {
+            return interval != null && Start <= interval.Start && interval.End <= End;
+        }
+
         public bool Equals(TimeInterval other)
         {
             return other != null && Start == other.Start && End == other.End;
@@ -147,6 +191,8 @@ namespace DevExpress.XtraScheduler
         public TimeSpan Start { get; set; }
 
         public TimeSpan End { get; set; }
+
+        public TimeSpan Duration => End - Start;
 
         public bool Contains(TimeSpan time)
         {

@@ -1,29 +1,43 @@
 // Stand-in for DevExpress.XtraScheduler.SchedulerControl (no registry serves DevExpress): a
-// WinForms control that draws the day of Start from its storage: an all-day row, then time
-// cells of DayView.TimeScale from TopRowTime, and each appointment of the day over the cells of
-// its time. Each cell, header and appointment goes through the custom draw events first (and
-// AppointmentViewInfoCustomizing for appointments). A click selects the appointment under the
-// mouse; a right click raises PopupMenuShowing and shows the menu.
+// WinForms control that lays out and draws its storage's appointments in the active view: day
+// and work week (a column a day: all-day row, then time cells of the view's time scale from its
+// first row time), month (a cell a day, six weeks) and timeline/Gantt (a row a resource, a column
+// a day). Each cell, header and appointment goes through the custom draw events first (and
+// AppointmentViewInfoCustomizing and InitAppointmentImages for appointments). A click selects
+// the appointment (or the cell's interval) under the mouse; dragging an appointment moves it,
+// dragging its bottom or right edge resizes it (AppointmentDrag/AppointmentDrop,
+// AppointmentResizing/AppointmentResized, each may refuse); Delete deletes the selected
+// appointment through the storage; a right click raises PopupMenuShowing and shows the menu.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
+using System.ComponentModel.Design;
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
-using DevExpress.Utils.Menu;
+using DevExpress.LookAndFeel;
+using DevExpress.Utils.Drawing;
 using DevExpress.XtraScheduler.Drawing;
+using DevExpress.XtraScheduler.Printing.Native;
+using DevExpress.XtraScheduler.Services;
 
 namespace DevExpress.XtraScheduler
 {
-    public class SchedulerControl : Control, ISupportInitialize
+    public class SchedulerControl : Control, ISupportInitialize, IServiceProvider
     {
         private const int HeaderHeight = 22;
         private const int RulerWidth = 48;
         private const int AllDayHeight = 24;
+        private const int ResourceWidth = 120;
+        private const int EdgeWidth = 4;
 
-        private readonly List<AppointmentViewInfo> shownAppointments = new List<AppointmentViewInfo>();
+        private readonly ServiceContainer services = new ServiceContainer();
+        private readonly SchedulerStateService state = new SchedulerStateService();
         private SchedulerDataStorage storage;
         private DateTime start = DateTime.Today;
+        private SchedulerViewType activeViewType = SchedulerViewType.Day;
+        private int updateLevel;
+        private DragState drag;
 
         public SchedulerControl()
         {
@@ -32,9 +46,12 @@ namespace DevExpress.XtraScheduler
             DateNavigationBar.Panel.Controls.Add(new Button { Text = "<" });
             DateNavigationBar.Panel.Controls.Add(new Button { Text = ">" });
             DateNavigationBar.Panel.Controls.Add(new Button { Text = "Today" });
+            Services = new SchedulerServices(state);
+            services.AddService(typeof(ITimeRulerFormatStringService), new TimeRulerFormatStringService());
+            SelectedInterval = new TimeInterval(start, TimeSpan.FromMinutes(30));
         }
 
-        public SchedulerControl(SchedulerStorage storage)
+        public SchedulerControl(SchedulerDataStorage storage)
             : this()
         {
             DataStorage = storage;
@@ -42,13 +59,39 @@ namespace DevExpress.XtraScheduler
 
         public event AppointmentViewInfoCustomizingEventHandler AppointmentViewInfoCustomizing;
 
+        public event AppointmentImagesEventHandler InitAppointmentImages;
+
         public event CustomDrawObjectEventHandler CustomDrawAppointment;
+
+        public event CustomDrawObjectEventHandler CustomDrawAppointmentBackground;
 
         public event CustomDrawObjectEventHandler CustomDrawTimeCell;
 
         public event CustomDrawObjectEventHandler CustomDrawDayHeader;
 
         public event PopupMenuShowingEventHandler PopupMenuShowing;
+
+        public event EventHandler VisibleIntervalChanged;
+
+        public event EventHandler SelectionChanged;
+
+        public event AppointmentOperationEventHandler AllowAppointmentDrag;
+
+        public event AppointmentOperationEventHandler AllowAppointmentResize;
+
+        public event AppointmentOperationEventHandler AllowAppointmentDelete;
+
+        public event AppointmentDragEventHandler AppointmentDrag;
+
+        public event AppointmentDragEventHandler AppointmentDrop;
+
+        public event AppointmentResizeEventHandler AppointmentResizing;
+
+        public event AppointmentResizeEventHandler AppointmentResized;
+
+        public event MoreButtonClickedEventHandler MoreButtonClicked;
+
+        public event AppointmentFlyoutShowingEventHandler AppointmentFlyoutShowing;
 
         public SchedulerDataStorage DataStorage
         {
@@ -70,22 +113,70 @@ namespace DevExpress.XtraScheduler
             }
         }
 
+        public SchedulerStorage Storage
+        {
+            get => storage as SchedulerStorage;
+            set => DataStorage = value;
+        }
+
         /// <summary>The first day shown.</summary>
         public DateTime Start
         {
             get => start;
             set
             {
-                start = value.Date;
+                var day = ActiveView.AlignStart(value.Date);
+                if (day == start)
+                {
+                    return;
+                }
+
+                start = day;
                 Invalidate();
+                VisibleIntervalChanged?.Invoke(this, EventArgs.Empty);
             }
         }
 
-        public SchedulerViewType ActiveViewType { get; set; } = SchedulerViewType.Day;
+        public SchedulerViewType ActiveViewType
+        {
+            get => activeViewType;
+            set
+            {
+                if (activeViewType == value)
+                {
+                    return;
+                }
+
+                activeViewType = value;
+                start = ActiveView.AlignStart(SelectedInterval.Start.Date);
+                Invalidate();
+                VisibleIntervalChanged?.Invoke(this, EventArgs.Empty);
+            }
+        }
+
+        public SchedulerViewBase ActiveView => Views.Get(activeViewType);
 
         public SchedulerViewRepository Views { get; }
 
         public DayView DayView => Views.DayView;
+
+        public WorkWeekView WorkWeekView => Views.WorkWeekView;
+
+        public MonthView MonthView => Views.MonthView;
+
+        public TimelineView TimelineView => Views.TimelineView;
+
+        public GanttView GanttView => Views.GanttView;
+
+        public SchedulerGroupType GroupType { get; set; }
+
+        public DragDropMode DragDropMode { get; set; }
+
+        public SchedulerAppearance Appearance { get; } = new SchedulerAppearance();
+
+        public UserLookAndFeel LookAndFeel { get; } = new UserLookAndFeel();
+
+        public object ToolTipController { get; set; }
 
         public SchedulerOptionsView OptionsView { get; } = new SchedulerOptionsView();
 
@@ -95,112 +186,375 @@ namespace DevExpress.XtraScheduler
 
         public SchedulerOptionsBehavior OptionsBehavior { get; } = new SchedulerOptionsBehavior();
 
+        public SchedulerOptionsFlyout OptionsFlyout { get; } = new SchedulerOptionsFlyout();
+
+        public SchedulerOptionsDragDrop OptionsDragDrop { get; } = new SchedulerOptionsDragDrop();
+
         public DateNavigationBar DateNavigationBar { get; } = new DateNavigationBar();
+
+        public ResourceNavigator ResourceNavigator { get; } = new ResourceNavigator();
+
+        public List<SchedulerColorSchema> ResourceColorSchemas { get; } = new List<SchedulerColorSchema>();
+
+        public DateTimeScrollBar DateTimeScrollBar { get; } = new DateTimeScrollBar();
+
+        public SchedulerServices Services { get; }
 
         public List<Appointment> SelectedAppointments { get; } = new List<Appointment>();
 
-        /// <summary>The appointments of the shown day, ordered by start.</summary>
+        /// <summary>The time the user picked (a cell, or the selected appointment's time).</summary>
+        public TimeInterval SelectedInterval { get; private set; }
+
+        public Resource SelectedResource { get; private set; }
+
+        public void GoToDate(DateTime date)
+        {
+            Start = date;
+            SelectedInterval = new TimeInterval(date.Date, TimeSpan.FromDays(1));
+        }
+
+        /// <summary>The appointments in the visible interval, ordered by start.</summary>
         public List<Appointment> GetVisibleAppointments()
         {
-            return storage?.GetAppointments(new TimeInterval(start, TimeSpan.FromDays(1))) ?? new List<Appointment>();
+            var visible = ActiveView.GetVisibleIntervals();
+            return storage?.GetAppointments(new TimeInterval(visible.Start, visible.End)) ?? new List<Appointment>();
+        }
+
+        public object GetService(Type serviceType)
+        {
+            return services.GetService(serviceType);
+        }
+
+        public void AddService(Type serviceType, object service)
+        {
+            services.AddService(serviceType, service);
+        }
+
+        public void RemoveService(Type serviceType)
+        {
+            services.RemoveService(serviceType);
+        }
+
+        public void BeginUpdate()
+        {
+            updateLevel++;
+        }
+
+        public void EndUpdate()
+        {
+            if (updateLevel > 0 && --updateLevel == 0)
+            {
+                Invalidate();
+            }
         }
 
         public void BeginInit()
         {
+            BeginUpdate();
         }
 
         public void EndInit()
         {
-            Invalidate();
+            EndUpdate();
+        }
+
+        /// <summary>Shows the printed calendar in a preview form.</summary>
+        public void ShowPrintPreview()
+        {
+            using (var form = ShowPrintPreviewCore(new SchedulerPrinter(this)))
+            {
+            }
+        }
+
+        protected virtual Form ShowPrintPreviewCore(SchedulerPrinter printer)
+        {
+            var form = new DevExpress.XtraPrinting.Preview.PrintPreviewFormEx(printer.CreateDocument());
+            form.ShowDialog(FindForm());
+            return form;
+        }
+
+        protected override void OnKeyDown(KeyEventArgs e)
+        {
+            base.OnKeyDown(e);
+            if (e.KeyCode == Keys.Delete && storage != null && OptionsCustomization.AllowAppointmentDelete != UsedAppointmentType.None)
+            {
+                foreach (var appointment in SelectedAppointments.ToList())
+                {
+                    var allow = new AppointmentOperationEventArgs(appointment);
+                    AllowAppointmentDelete?.Invoke(this, allow);
+                    if (allow.Allow && storage.DeleteAppointment(appointment))
+                    {
+                        SelectedAppointments.Remove(appointment);
+                    }
+                }
+            }
         }
 
         protected override void OnMouseDown(MouseEventArgs e)
         {
             base.OnMouseDown(e);
-            var hit = shownAppointments.LastOrDefault(a => a.Bounds.Contains(e.Location));
+            Focus();
+            var info = ActiveView.ViewInfo;
+            var hit = info.AppointmentViewInfos.LastOrDefault(a => a.Bounds.Contains(e.Location));
+            var cell = info.Cells.FirstOrDefault(c => c.Bounds.Contains(e.Location));
             SelectedAppointments.Clear();
             if (hit != null)
             {
                 SelectedAppointments.Add(hit.Appointment);
+                SelectedInterval = hit.Appointment.Interval;
+                SelectedResource = cell?.Resource ?? SelectedResource;
+                if (e.Button == MouseButtons.Left)
+                {
+                    drag = new DragState(hit, e.Location, IsResizeEdge(hit, e.Location));
+                }
+            }
+            else if (cell != null)
+            {
+                SelectedInterval = cell.Interval;
+                SelectedResource = cell.Resource;
             }
 
+            SelectionChanged?.Invoke(this, EventArgs.Empty);
             Invalidate();
             if (e.Button == MouseButtons.Right)
             {
-                var menu = new SchedulerPopupMenu();
-                var args = new PopupMenuShowingEventArgs(menu, hit == null ? SchedulerMenuItemId.DefaultMenu : SchedulerMenuItemId.AppointmentMenu);
-                PopupMenuShowing?.Invoke(this, args);
+                var menuId = hit != null ? SchedulerMenuItemId.AppointmentMenu
+                    : e.X < RulerWidth && (activeViewType == SchedulerViewType.Day || activeViewType == SchedulerViewType.WorkWeek) ? SchedulerMenuItemId.RulerMenu
+                    : SchedulerMenuItemId.DefaultMenu;
+                var menu = new SchedulerPopupMenu(menuId);
+                state.IsPopupMenuOpened = true;
+                PopupMenuShowing?.Invoke(this, new PopupMenuShowingEventArgs(menu));
                 if (menu.Items.Count > 0)
                 {
-                    menu.ToContextMenuStrip().Show(this, e.Location);
+                    var strip = menu.ToContextMenuStrip();
+                    strip.Closed += (s, a) => state.IsPopupMenuOpened = false;
+                    strip.Show(this, e.Location);
                 }
+                else
+                {
+                    state.IsPopupMenuOpened = false;
+                }
+            }
+        }
+
+        protected override void OnMouseMove(MouseEventArgs e)
+        {
+            base.OnMouseMove(e);
+            if (drag == null)
+            {
+                var over = ActiveView.ViewInfo.AppointmentViewInfos.LastOrDefault(a => a.Bounds.Contains(e.Location));
+                Cursor = over != null && IsResizeEdge(over, e.Location) ? (ActiveView.IsHorizontal ? Cursors.SizeWE : Cursors.SizeNS) : Cursors.Default;
+                return;
+            }
+
+            if (!drag.Started && Math.Abs(e.X - drag.Origin.X) + Math.Abs(e.Y - drag.Origin.Y) < SystemInformation.DragSize.Width)
+            {
+                return;
+            }
+
+            if (!drag.Started && !BeginDrag())
+            {
+                drag = null;
+                return;
+            }
+
+            var cell = ActiveView.ViewInfo.Cells.FirstOrDefault(c => c.Bounds.Contains(e.Location));
+            if (cell == null)
+            {
+                return;
+            }
+
+            var source = drag.View.Appointment;
+            var edited = drag.Edited;
+            if (drag.Resize)
+            {
+                edited.End = cell.Interval.End > source.Start ? cell.Interval.End : source.Start + ActiveView.Step;
+                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime, cell.Resource);
+                AppointmentResizing?.Invoke(this, args);
+            }
+            else
+            {
+                var duration = source.Duration;
+                edited.Start = cell.Interval.Start;
+                edited.End = edited.Start + duration;
+                edited.ResourceId = cell.Resource?.Id ?? source.ResourceId;
+                AppointmentDrag?.Invoke(this, new AppointmentDragEventArgs(source, edited, cell.Resource));
+            }
+
+            drag.View.Bounds = Rectangle.Empty;
+            Invalidate();
+        }
+
+        protected override void OnMouseUp(MouseEventArgs e)
+        {
+            base.OnMouseUp(e);
+            if (drag == null || !drag.Started)
+            {
+                drag = null;
+                return;
+            }
+
+            var source = drag.View.Appointment;
+            var edited = drag.Edited;
+            var cell = ActiveView.ViewInfo.Cells.FirstOrDefault(c => c.Bounds.Contains(e.Location));
+            bool allow;
+            if (drag.Resize)
+            {
+                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime, cell?.Resource);
+                AppointmentResized?.Invoke(this, args);
+                allow = args.Allow;
+            }
+            else
+            {
+                var args = new AppointmentDragEventArgs(source, edited, cell?.Resource);
+                AppointmentDrop?.Invoke(this, args);
+                allow = args.Allow;
+            }
+
+            if (allow)
+            {
+                source.Start = edited.Start;
+                source.End = edited.End;
+                source.ResourceId = edited.ResourceId;
+                source.AllDay = edited.AllDay;
+            }
+
+            drag = null;
+            state.AreAppointmentsDragged = false;
+            state.IsAppointmentResized = false;
+            Invalidate();
+        }
+
+        protected override void OnDoubleClick(EventArgs e)
+        {
+            base.OnDoubleClick(e);
+            if (activeViewType == SchedulerViewType.Month && SelectedAppointments.Count == 0)
+            {
+                return;
             }
         }
 
         protected override void OnPaint(PaintEventArgs e)
         {
             base.OnPaint(e);
-            var g = e.Graphics;
-            currentGraphics = g;
-            g.Clear(BackColor);
-            var day = new TimeInterval(start, TimeSpan.FromDays(1));
-            var top = 0;
-            if (DayView.ShowDayHeaders)
+            var cache = new GraphicsCache(e.Graphics);
+            e.Graphics.Clear(BackColor);
+            var layout = ActiveView.CreateLayout(ClientRectangle, Font.Height + 6);
+            foreach (var header in layout.Headers)
             {
-                var header = new SchedulerHeader { Bounds = new Rectangle(RulerWidth, 0, Width - RulerWidth, HeaderHeight), Interval = day, Caption = start.ToLongDateString() };
-                Draw(CustomDrawDayHeader, header, () => DrawHeader(g, header));
-                top = HeaderHeight;
+                Draw(CustomDrawDayHeader, cache, header, () => DrawHeader(e.Graphics, header));
             }
 
-            var allDay = new SchedulerViewCellBase { Bounds = new Rectangle(RulerWidth, top, Width - RulerWidth, AllDayHeight), Interval = day, HitTestType = SchedulerHitTest.AllDayArea };
-            Draw(CustomDrawTimeCell, allDay, () => DrawCell(g, allDay));
-            top += AllDayHeight;
-
-            var scale = DayView.TimeScale <= TimeSpan.Zero ? TimeSpan.FromMinutes(30) : DayView.TimeScale;
-            var rowHeight = Math.Max(DayView.RowHeight, Font.Height + 4);
-            var rows = new List<SchedulerViewCellBase>();
-            for (var time = start + DayView.TopRowTime; time < day.End && top < Height; time += scale, top += rowHeight)
+            foreach (var cell in layout.ViewInfo.Cells)
             {
-                var cell = new SchedulerViewCellBase { Bounds = new Rectangle(RulerWidth, top, Width - RulerWidth, rowHeight), Interval = new TimeInterval(time, scale) };
-                rows.Add(cell);
-                Draw(CustomDrawTimeCell, cell, () => DrawCell(g, cell));
-                TextRenderer.DrawText(g, time.ToShortTimeString(), Font, new Rectangle(0, cell.Bounds.Top, RulerWidth - 2, rowHeight), ForeColor, TextFormatFlags.Right);
+                cell.Selected = SelectedAppointments.Count == 0 && SelectedInterval != null && SelectedInterval.Contains(cell.Interval) && Equals(cell.Resource, SelectedResource);
+                Draw(CustomDrawTimeCell, cache, cell, () => DrawCell(e.Graphics, cell));
             }
 
-            shownAppointments.Clear();
+            if (layout.ViewInfo is DayViewInfo dayInfo)
+            {
+                foreach (var row in dayInfo.Rows.Where(r => r.Bounds.X == layout.FirstColumnLeft))
+                {
+                    TextRenderer.DrawText(e.Graphics, DateTime.Today.Add(row.Interval.Start).ToString("HH:mm"), Font, new Rectangle(0, row.Bounds.Top, RulerWidth - 2, row.Bounds.Height), ForeColor, TextFormatFlags.Right);
+                }
+            }
+
             foreach (var appointment in GetVisibleAppointments())
             {
-                var bounds = appointment.AllDay || appointment.Duration >= TimeSpan.FromDays(1)
-                    ? allDay.Bounds
-                    : SpanOf(rows, appointment.Interval);
-                if (bounds.IsEmpty)
+                var shown = drag != null && drag.Started && drag.View.Appointment == appointment ? drag.Edited : appointment;
+                var view = layout.CreateAppointmentView(shown, storage);
+                if (view == null)
                 {
                     continue;
                 }
 
-                var view = appointment.AllDay ? (AppointmentViewInfo)new HorizontalAppointmentViewInfo(appointment) : new VerticalAppointmentViewInfo(appointment);
-                view.Bounds = Rectangle.Inflate(bounds, -2, -1);
+                view = Rebind(view, appointment);
+                view.Cache = cache;
+                view.Selected = SelectedAppointments.Contains(appointment);
                 view.Items.Add(new ViewInfoHorizontalTextItem { Text = appointment.Subject, Bounds = view.InnerBounds });
                 AppointmentViewInfoCustomizing?.Invoke(this, new AppointmentViewInfoCustomizingEventArgs(view));
-                shownAppointments.Add(view);
-                Draw(CustomDrawAppointment, view, () => DrawAppointment(g, view));
+                var images = new AppointmentImagesEventArgs(view);
+                InitAppointmentImages?.Invoke(this, images);
+                var x = view.InnerBounds.Left;
+                foreach (var image in images.ImageInfoList)
+                {
+                    view.Items.Add(new ViewInfoImageItem(image) { Bounds = new Rectangle(x, view.InnerBounds.Top, 12, 12) });
+                    x += 17;
+                }
+
+                layout.ViewInfo.AppointmentViewInfos.Add(view);
+                Draw(CustomDrawAppointmentBackground, cache, view, () => DrawAppointmentBackground(e.Graphics, view));
+                Draw(CustomDrawAppointment, cache, view, () => DrawAppointmentItems(e.Graphics, view));
             }
+
+            ActiveView.ViewInfo = layout.ViewInfo;
         }
 
-        private static Rectangle SpanOf(List<SchedulerViewCellBase> rows, TimeInterval interval)
+        protected override void OnSizeChanged(EventArgs e)
         {
-            var cells = rows.Where(r => r.Interval.IntersectsWith(interval)).ToList();
-            if (cells.Count == 0)
+            base.OnSizeChanged(e);
+            Invalidate();
+        }
+
+        /// <summary>The view drawn for a dragged copy still names the stored appointment.</summary>
+        private static AppointmentViewInfo Rebind(AppointmentViewInfo view, Appointment stored)
+        {
+            if (view.Appointment == stored)
             {
-                return Rectangle.Empty;
+                return view;
             }
 
-            return Rectangle.FromLTRB(cells[0].Bounds.Left + 6, cells[0].Bounds.Top, cells[0].Bounds.Right, cells[cells.Count - 1].Bounds.Bottom);
+            AppointmentViewInfo result = view is HorizontalAppointmentViewInfo ? new HorizontalAppointmentViewInfo(stored) : (AppointmentViewInfo)new VerticalAppointmentViewInfo(stored);
+            result.Bounds = view.Bounds;
+            result.Interval = view.Interval;
+            return result;
         }
 
-        private void Draw(CustomDrawObjectEventHandler handler, SchedulerViewInfoBase info, Action drawDefault)
+        private bool BeginDrag()
         {
-            var e = new CustomDrawObjectEventArgs(info, CreateGraphicsIfNeeded(), info.Bounds, drawDefault);
+            var source = drag.View.Appointment;
+            var allow = new AppointmentOperationEventArgs(source);
+            if (drag.Resize)
+            {
+                allow.Allow = OptionsCustomization.AllowAppointmentResize != UsedAppointmentType.None;
+                AllowAppointmentResize?.Invoke(this, allow);
+            }
+            else
+            {
+                allow.Allow = OptionsCustomization.AllowAppointmentDrag != UsedAppointmentType.None;
+                AllowAppointmentDrag?.Invoke(this, allow);
+            }
+
+            if (!allow.Allow)
+            {
+                return false;
+            }
+
+            drag.Started = true;
+            drag.Edited = new Appointment(source.Type)
+            {
+                Start = source.Start,
+                End = source.End,
+                Subject = source.Subject,
+                AllDay = source.AllDay,
+                ResourceId = source.ResourceId,
+                RowHandle = source.RowHandle,
+                PercentComplete = source.PercentComplete,
+            };
+            drag.Edited.Id = source.Id;
+            state.AreAppointmentsDragged = !drag.Resize;
+            state.IsAppointmentResized = drag.Resize;
+            return true;
+        }
+
+        private bool IsResizeEdge(AppointmentViewInfo view, Point point)
+        {
+            return ActiveView.IsHorizontal ? point.X >= view.Bounds.Right - EdgeWidth : point.Y >= view.Bounds.Bottom - EdgeWidth;
+        }
+
+        private void Draw(CustomDrawObjectEventHandler handler, GraphicsCache cache, SchedulerObjectInfo info, Action drawDefault)
+        {
+            var e = new CustomDrawObjectEventArgs(info, cache, info.Bounds, drawDefault);
             handler?.Invoke(this, e);
             if (!e.Handled)
             {
@@ -208,42 +562,49 @@ namespace DevExpress.XtraScheduler
             }
         }
 
-        private Graphics currentGraphics;
-
-        private Graphics CreateGraphicsIfNeeded()
-        {
-            return currentGraphics;
-        }
-
         private void DrawHeader(Graphics g, SchedulerHeader header)
         {
-            g.FillRectangle(SystemBrushes.Control, header.Bounds);
-            TextRenderer.DrawText(g, header.Caption, Font, header.Bounds, ForeColor, TextFormatFlags.HorizontalCenter | TextFormatFlags.VerticalCenter);
+            using (var brush = new SolidBrush(header.Appearance.BackColor.IsEmpty ? SystemColors.Control : header.Appearance.BackColor))
+            {
+                g.FillRectangle(brush, header.Bounds);
+            }
+
+            g.DrawRectangle(SystemPens.ControlDark, header.Bounds);
+            TextRenderer.DrawText(g, header.Caption, Font, header.Bounds, ForeColor, TextFormatFlags.HorizontalCenter | TextFormatFlags.VerticalCenter | TextFormatFlags.EndEllipsis);
         }
 
         private void DrawCell(Graphics g, SchedulerViewCellBase cell)
         {
-            var back = cell.Appearance.BackColor.IsEmpty ? BackColor : cell.Appearance.BackColor;
+            var back = cell.Selected && !cell.SelectionAppearance.BackColor.IsEmpty ? cell.SelectionAppearance.BackColor
+                : cell.Selected ? SystemColors.Highlight
+                : cell.Appearance.BackColor.IsEmpty ? BackColor : cell.Appearance.BackColor;
             using (var brush = new SolidBrush(back))
             using (var pen = new Pen(cell.Appearance.BorderColor.IsEmpty ? SystemColors.ControlLight : cell.Appearance.BorderColor))
             {
                 g.FillRectangle(brush, cell.Bounds);
                 g.DrawRectangle(pen, cell.Bounds);
             }
+
+            if (cell is MonthSingleWeekCell month)
+            {
+                TextRenderer.DrawText(g, month.Date.Day.ToString(), Font, cell.Bounds, ForeColor, TextFormatFlags.Right | TextFormatFlags.Top);
+            }
         }
 
-        private void DrawAppointment(Graphics g, AppointmentViewInfo view)
+        private void DrawAppointmentBackground(Graphics g, AppointmentViewInfo view)
         {
-            var selected = SelectedAppointments.Contains(view.Appointment);
             using (var brush = new SolidBrush(view.Appearance.BackColor.IsEmpty ? SystemColors.Info : view.Appearance.BackColor))
-            using (var border = new Pen(selected ? SystemColors.Highlight : view.Appearance.BorderColor.IsEmpty ? SystemColors.ControlDark : view.Appearance.BorderColor, selected ? 2 : 1))
+            using (var border = new Pen(view.Selected ? SystemColors.Highlight : view.Appearance.BorderColor.IsEmpty ? SystemColors.ControlDark : view.Appearance.BorderColor, view.Selected ? 2 : 1))
             using (var status = new SolidBrush(view.Status.Color.IsEmpty ? SystemColors.ControlDark : view.Status.Color))
             {
                 g.FillRectangle(brush, view.Bounds);
-                g.FillRectangle(status, new Rectangle(view.Bounds.Left, view.Bounds.Top, 4, view.Bounds.Height));
+                g.FillRectangle(status, ActiveView.IsHorizontal ? new Rectangle(view.Bounds.Left, view.Bounds.Top, view.Bounds.Width, 3) : new Rectangle(view.Bounds.Left, view.Bounds.Top, 4, view.Bounds.Height));
                 g.DrawRectangle(border, view.Bounds);
             }
+        }
 
+        private static void DrawAppointmentItems(Graphics g, AppointmentViewInfo view)
+        {
             foreach (var item in view.Items)
             {
                 item.Draw(g);
@@ -253,7 +614,46 @@ namespace DevExpress.XtraScheduler
         private void OnAppointmentsChanged(object sender, EventArgs e)
         {
             SelectedAppointments.RemoveAll(a => !storage.Appointments.Items.Contains(a));
-            Invalidate();
+            if (updateLevel == 0)
+            {
+                Invalidate();
+            }
+        }
+
+        private sealed class DragState
+        {
+            public DragState(AppointmentViewInfo view, Point origin, bool resize)
+            {
+                View = view;
+                Origin = origin;
+                Resize = resize;
+            }
+
+            public AppointmentViewInfo View { get; }
+
+            public Point Origin { get; }
+
+            public bool Resize { get; }
+
+            public bool Started { get; set; }
+
+            public Appointment Edited { get; set; }
+        }
+
+        /// <summary>The scheduler's state as the state service reports it.</summary>
+        private sealed class SchedulerStateService : ISchedulerStateService
+        {
+            public bool AreAppointmentsDragged { get; set; }
+
+            public bool IsAnimationActive => false;
+
+            public bool IsAppointmentResized { get; set; }
+
+            public bool IsInplaceEditorOpened => false;
+
+            public bool IsModalFormOpened { get; set; }
+
+            public bool IsPopupMenuOpened { get; set; }
         }
     }
 }

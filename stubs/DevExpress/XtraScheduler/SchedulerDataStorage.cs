@@ -1,8 +1,9 @@
 // Stand-in for DevExpress.XtraScheduler.SchedulerDataStorage and SchedulerStorage (no registry
-// serves DevExpress): the appointments of a scheduler. With a data source the appointments are
-// made from its rows through the mappings (start, end, subject, description, all day, id and
-// the custom field mappings) and made again when the list changes; appointments may also be
-// made and added in code. GetAppointments lists those that meet an interval, by start.
+// serves DevExpress): the appointments, resources and appointment dependencies of a scheduler.
+// With a data source each is made from its rows through the mappings (and the custom field
+// mappings) and made again when the list changes; they may also be made and added in code.
+// GetAppointments lists the appointments that meet an interval, by start. BeginUpdate/EndUpdate
+// hold the change notice back until the end.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -14,9 +15,14 @@ namespace DevExpress.XtraScheduler
 {
     public class SchedulerDataStorage : Component, ISupportInitialize
     {
+        private int updateLevel;
+        private bool changedWhileLocked;
+
         public SchedulerDataStorage()
         {
             Appointments = new AppointmentDataStorage(this);
+            Resources = new ResourceDataStorage(this);
+            AppointmentDependencies = new AppointmentDependencyStorage(this);
         }
 
         public SchedulerDataStorage(IContainer container)
@@ -25,14 +31,21 @@ namespace DevExpress.XtraScheduler
             container?.Add(this);
         }
 
-        /// <summary>Raised when the appointments change.</summary>
+        /// <summary>Raised when the appointments or resources change.</summary>
         public event EventHandler AppointmentsChanged;
+
+        /// <summary>Raised before an appointment is deleted by the user; Cancel keeps it.</summary>
+        public event PersistentObjectCancelEventHandler AppointmentDeleting;
 
         public AppointmentDataStorage Appointments { get; }
 
-        public AppointmentDependencyStorage AppointmentDependencies { get; } = new AppointmentDependencyStorage();
+        public ResourceDataStorage Resources { get; }
+
+        public AppointmentDependencyStorage AppointmentDependencies { get; }
 
         public LabelStorage Labels { get; } = new LabelStorage();
+
+        public bool EnableReminders { get; set; } = true;
 
         public Appointment CreateAppointment(AppointmentType type)
         {
@@ -60,19 +73,57 @@ namespace DevExpress.XtraScheduler
             return GetAppointments(new TimeInterval(start, end));
         }
 
+        /// <summary>Deletes the appointment unless an AppointmentDeleting handler cancels; true when deleted.</summary>
+        public bool DeleteAppointment(Appointment appointment)
+        {
+            var e = new PersistentObjectCancelEventArgs(appointment);
+            AppointmentDeleting?.Invoke(this, e);
+            if (e.Cancel)
+            {
+                return false;
+            }
+
+            Appointments.Remove(appointment);
+            appointment.Delete();
+            return true;
+        }
+
+        public void BeginUpdate()
+        {
+            updateLevel++;
+        }
+
+        public void EndUpdate()
+        {
+            if (updateLevel > 0 && --updateLevel == 0 && changedWhileLocked)
+            {
+                changedWhileLocked = false;
+                AppointmentsChanged?.Invoke(this, EventArgs.Empty);
+            }
+        }
+
         public void BeginInit()
         {
             Appointments.Loading = true;
+            Resources.Loading = true;
         }
 
         public void EndInit()
         {
             Appointments.Loading = false;
+            Resources.Loading = false;
+            Resources.Reload();
             Appointments.Reload();
         }
 
         internal void OnAppointmentsChanged()
         {
+            if (updateLevel > 0)
+            {
+                changedWhileLocked = true;
+                return;
+            }
+
             AppointmentsChanged?.Invoke(this, EventArgs.Empty);
         }
     }
@@ -86,6 +137,20 @@ namespace DevExpress.XtraScheduler
         public SchedulerStorage(IContainer container)
             : base(container)
         {
+        }
+    }
+
+    /// <summary>Reads rows of a list (or list source) through member names.</summary>
+    internal static class RowReader
+    {
+        public static IEnumerable Rows(object dataSource)
+        {
+            return (dataSource is IListSource source ? source.GetList() : dataSource as IEnumerable) ?? new object[0];
+        }
+
+        public static object Read(object row, string member)
+        {
+            return string.IsNullOrEmpty(member) ? null : TypeDescriptor.GetProperties(row).Find(member, true)?.GetValue(row);
         }
     }
 
@@ -135,6 +200,11 @@ namespace DevExpress.XtraScheduler
             }
         }
 
+        public Appointment CreateAppointment(AppointmentType type, DateTime start, TimeSpan duration, string subject)
+        {
+            return new Appointment(type) { Start = start, End = start + duration, Subject = subject };
+        }
+
         public void Add(Appointment appointment)
         {
             Items.Add(appointment);
@@ -142,9 +212,17 @@ namespace DevExpress.XtraScheduler
 
         public void AddRange(Appointment[] appointments)
         {
-            foreach (var appointment in appointments)
+            storage.BeginUpdate();
+            try
             {
-                Items.Add(appointment);
+                foreach (var appointment in appointments)
+                {
+                    Items.Add(appointment);
+                }
+            }
+            finally
+            {
+                storage.EndUpdate();
             }
         }
 
@@ -166,40 +244,44 @@ namespace DevExpress.XtraScheduler
                 return;
             }
 
-            var list = dataSource is IListSource source ? source.GetList() : dataSource as IEnumerable;
-            Items.Clear();
-            if (list == null)
+            storage.BeginUpdate();
+            try
             {
-                return;
+                Items.Clear();
+                foreach (var row in RowReader.Rows(dataSource))
+                {
+                    if (row != null)
+                    {
+                        Items.Add(FromRow(row));
+                    }
+                }
+            }
+            finally
+            {
+                storage.EndUpdate();
+            }
+        }
+
+        private Appointment FromRow(object row)
+        {
+            var appointment = new Appointment(AppointmentType.Normal) { RowHandle = row };
+            appointment.Start = RowReader.Read(row, Mappings.Start) is DateTime start ? start : DateTime.MinValue;
+            appointment.End = RowReader.Read(row, Mappings.End) is DateTime end ? end : appointment.Start;
+            appointment.Subject = RowReader.Read(row, Mappings.Subject)?.ToString();
+            appointment.Description = RowReader.Read(row, Mappings.Description)?.ToString();
+            appointment.Location = RowReader.Read(row, Mappings.Location)?.ToString();
+            appointment.AllDay = RowReader.Read(row, Mappings.AllDay) is bool allDay && allDay;
+            appointment.Id = RowReader.Read(row, Mappings.AppointmentId);
+            appointment.ResourceId = RowReader.Read(row, Mappings.ResourceId);
+            appointment.StatusKey = RowReader.Read(row, Mappings.Status);
+            appointment.LabelKey = RowReader.Read(row, Mappings.Label);
+            appointment.PercentComplete = Convert.ToInt32(RowReader.Read(row, Mappings.PercentComplete) ?? 0);
+            foreach (var mapping in CustomFieldMappings)
+            {
+                appointment.CustomFields[mapping.Name] = RowReader.Read(row, mapping.Member);
             }
 
-            foreach (var row in list)
-            {
-                if (row == null)
-                {
-                    continue;
-                }
-
-                var appointment = new Appointment(AppointmentType.Normal) { RowHandle = row };
-                var properties = TypeDescriptor.GetProperties(row);
-                object Read(string member) => string.IsNullOrEmpty(member) ? null : properties.Find(member, true)?.GetValue(row);
-                appointment.Start = Read(Mappings.Start) is DateTime start ? start : DateTime.MinValue;
-                appointment.End = Read(Mappings.End) is DateTime end ? end : appointment.Start;
-                appointment.Subject = Read(Mappings.Subject)?.ToString();
-                appointment.Description = Read(Mappings.Description)?.ToString();
-                appointment.Location = Read(Mappings.Location)?.ToString();
-                appointment.AllDay = Read(Mappings.AllDay) is bool allDay && allDay;
-                appointment.Id = Read(Mappings.AppointmentId);
-                appointment.ResourceId = Read(Mappings.ResourceId);
-                appointment.StatusKey = Read(Mappings.Status);
-                appointment.LabelKey = Read(Mappings.Label);
-                foreach (var mapping in CustomFieldMappings)
-                {
-                    appointment.CustomFields[mapping.Name] = Read(mapping.Member);
-                }
-
-                Items.Add(appointment);
-            }
+            return appointment;
         }
 
         private void OnListChanged(object sender, ListChangedEventArgs e)
@@ -236,6 +318,88 @@ namespace DevExpress.XtraScheduler
         }
     }
 
+    /// <summary>The rows of a timeline or Gantt view.</summary>
+    public class ResourceDataStorage
+    {
+        private readonly SchedulerDataStorage storage;
+        private object dataSource;
+
+        internal ResourceDataStorage(SchedulerDataStorage storage)
+        {
+            this.storage = storage;
+        }
+
+        public List<Resource> Items { get; } = new List<Resource>();
+
+        public int Count => Items.Count;
+
+        public ResourceMappingInfo Mappings { get; } = new ResourceMappingInfo();
+
+        internal bool Loading { get; set; }
+
+        public object DataSource
+        {
+            get => dataSource;
+            set
+            {
+                dataSource = value;
+                Reload();
+            }
+        }
+
+        public Resource CreateResource(object id, string caption)
+        {
+            return new Resource(id, caption);
+        }
+
+        public void Add(Resource resource)
+        {
+            Items.Add(resource);
+            storage.OnAppointmentsChanged();
+        }
+
+        public void Clear()
+        {
+            Items.Clear();
+            storage.OnAppointmentsChanged();
+        }
+
+        /// <summary>The resource with that id, or null.</summary>
+        public Resource GetResourceById(object id)
+        {
+            return Items.FirstOrDefault(r => Equals(r.Id, id));
+        }
+
+        internal void Reload()
+        {
+            if (Loading || dataSource == null)
+            {
+                return;
+            }
+
+            Items.Clear();
+            foreach (var row in RowReader.Rows(dataSource))
+            {
+                Items.Add(new Resource(RowReader.Read(row, Mappings.Id), RowReader.Read(row, Mappings.Caption)?.ToString())
+                {
+                    ParentId = RowReader.Read(row, Mappings.ParentId),
+                    RowHandle = row,
+                });
+            }
+
+            storage.OnAppointmentsChanged();
+        }
+    }
+
+    public class ResourceMappingInfo
+    {
+        public string Id { get; set; }
+
+        public string Caption { get; set; }
+
+        public string ParentId { get; set; }
+    }
+
     /// <summary>Which member of a data row holds each appointment property.</summary>
     public class AppointmentMappingInfo
     {
@@ -260,19 +424,40 @@ namespace DevExpress.XtraScheduler
         public string Label { get; set; }
 
         public string Type { get; set; }
+
+        public string PercentComplete { get; set; }
     }
 
     public class AppointmentCustomFieldMapping
     {
         public AppointmentCustomFieldMapping(string name, string member)
+            : this(name, member, FieldValueType.None)
+        {
+        }
+
+        public AppointmentCustomFieldMapping(string name, string member, FieldValueType valueType)
         {
             Name = name;
             Member = member;
+            ValueType = valueType;
         }
 
         public string Name { get; }
 
         public string Member { get; }
+
+        public FieldValueType ValueType { get; }
+    }
+
+    public enum FieldValueType
+    {
+        None,
+        Object,
+        String,
+        Integer,
+        Boolean,
+        DateTime,
+        Decimal,
     }
 
     public class AppointmentCustomFieldMappingCollection : Collection<AppointmentCustomFieldMapping>
@@ -281,7 +466,42 @@ namespace DevExpress.XtraScheduler
 
     public class AppointmentDependencyStorage
     {
+        private readonly SchedulerDataStorage storage;
+        private object dataSource;
+
+        internal AppointmentDependencyStorage(SchedulerDataStorage storage)
+        {
+            this.storage = storage;
+        }
+
         public bool AutoReload { get; set; } = true;
+
+        public AppointmentDependencyMappingInfo Mappings { get; } = new AppointmentDependencyMappingInfo();
+
+        public List<AppointmentDependency> Items { get; } = new List<AppointmentDependency>();
+
+        public object DataSource
+        {
+            get => dataSource;
+            set
+            {
+                dataSource = value;
+                Items.Clear();
+                foreach (var row in RowReader.Rows(value))
+                {
+                    Items.Add(new AppointmentDependency(RowReader.Read(row, Mappings.ParentId), RowReader.Read(row, Mappings.DependentId)));
+                }
+
+                storage.OnAppointmentsChanged();
+            }
+        }
+    }
+
+    public class AppointmentDependencyMappingInfo
+    {
+        public string ParentId { get; set; }
+
+        public string DependentId { get; set; }
     }
 
     public class LabelStorage
@@ -298,5 +518,17 @@ namespace DevExpress.XtraScheduler
         public string MenuCaption { get; set; }
 
         public string Color { get; set; }
+    }
+
+    public delegate void PersistentObjectCancelEventHandler(object sender, PersistentObjectCancelEventArgs e);
+
+    public class PersistentObjectCancelEventArgs : CancelEventArgs
+    {
+        public PersistentObjectCancelEventArgs(Appointment obj)
+        {
+            Object = obj;
+        }
+
+        public Appointment Object { get; }
     }
 }

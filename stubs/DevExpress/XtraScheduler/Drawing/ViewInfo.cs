@@ -1,23 +1,29 @@
-// Stand-in for DevExpress.XtraScheduler.Drawing (no registry serves DevExpress): what the
-// scheduler draws (time cells, day headers, appointments and their text items), handed to the
-// custom draw events before it is drawn.
+// Stand-in for DevExpress.XtraScheduler.Drawing (no registry serves DevExpress): the layout of a
+// scheduler view (day columns and time rows, month cells, timeline rows) and what is drawn (time
+// cells, headers, appointments and their text and image items), handed to the custom draw events
+// before it is drawn.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Windows.Forms;
 using DevExpress.Utils;
+using DevExpress.Utils.Drawing;
 
 namespace DevExpress.XtraScheduler.Drawing
 {
-    public abstract class SchedulerViewInfoBase
+    /// <summary>One drawn element: its bounds, appearance and time.</summary>
+    public abstract class SchedulerObjectInfo
     {
         public Rectangle Bounds { get; set; }
 
         public AppearanceObject Appearance { get; } = new AppearanceObject();
 
         public TimeInterval Interval { get; set; }
+
+        public Resource Resource { get; set; }
     }
 
-    public class SchedulerViewCellBase : SchedulerViewInfoBase
+    public class SchedulerViewCellBase : SchedulerObjectInfo
     {
         public AppearanceObject SelectionAppearance { get; } = new AppearanceObject();
 
@@ -26,9 +32,51 @@ namespace DevExpress.XtraScheduler.Drawing
         public bool Selected { get; set; }
     }
 
-    public class SchedulerHeader : SchedulerViewInfoBase
+    /// <summary>A cell of a day or week column.</summary>
+    public class TimeCell : SchedulerViewCellBase
+    {
+    }
+
+    /// <summary>A day cell of the month view.</summary>
+    public class MonthSingleWeekCell : SchedulerViewCellBase
+    {
+        public DateTime Date => Interval.Start.Date;
+    }
+
+    public class SchedulerHeader : SchedulerObjectInfo
     {
         public string Caption { get; set; }
+    }
+
+    /// <summary>The layout of the active view: its cell containers, rows and cells.</summary>
+    public class SchedulerViewInfoBase
+    {
+        public List<SchedulerViewCellContainer> CellContainers { get; } = new List<SchedulerViewCellContainer>();
+
+        public List<SchedulerViewCellBase> Cells { get; } = new List<SchedulerViewCellBase>();
+
+        public List<AppointmentViewInfo> AppointmentViewInfos { get; } = new List<AppointmentViewInfo>();
+    }
+
+    public class DayViewInfo : SchedulerViewInfoBase
+    {
+        /// <summary>The time rows (one each time scale step of the shown day part).</summary>
+        public List<DayViewRow> Rows { get; } = new List<DayViewRow>();
+    }
+
+    public class SchedulerViewCellContainer : SchedulerObjectInfo
+    {
+    }
+
+    public class DayViewColumn : SchedulerViewCellContainer
+    {
+    }
+
+    public class DayViewRow
+    {
+        public Rectangle Bounds { get; set; }
+
+        public TimeOfDayInterval Interval { get; set; }
     }
 
     public interface IAppointmentView
@@ -36,7 +84,7 @@ namespace DevExpress.XtraScheduler.Drawing
         Appointment Appointment { get; }
     }
 
-    public class AppointmentViewInfo : SchedulerViewInfoBase, IAppointmentView
+    public class AppointmentViewInfo : SchedulerObjectInfo, IAppointmentView
     {
         public AppointmentViewInfo(Appointment appointment)
         {
@@ -46,12 +94,25 @@ namespace DevExpress.XtraScheduler.Drawing
 
         public Appointment Appointment { get; }
 
+        public bool Selected { get; set; }
+
         /// <summary>The bounds inside the border, where the items are drawn.</summary>
         public Rectangle InnerBounds => Rectangle.Inflate(Bounds, -2, -2);
+
+        public Rectangle TopBorderBounds => new Rectangle(Bounds.Left, Bounds.Top, Bounds.Width, 1);
+
+        public Rectangle BottomBorderBounds => new Rectangle(Bounds.Left, Bounds.Bottom - 1, Bounds.Width, 1);
+
+        public Rectangle LeftBorderBounds => new Rectangle(Bounds.Left, Bounds.Top, 1, Bounds.Height);
+
+        public Rectangle RightBorderBounds => new Rectangle(Bounds.Right - 1, Bounds.Top, 1, Bounds.Height);
 
         public ViewInfoItemCollection Items { get; } = new ViewInfoItemCollection();
 
         public AppointmentStatusViewInfo Status { get; } = new AppointmentStatusViewInfo();
+
+        /// <summary>The cache of the drawing under way.</summary>
+        public GraphicsCache Cache { get; internal set; }
     }
 
     public class VerticalAppointmentViewInfo : AppointmentViewInfo
@@ -68,6 +129,9 @@ namespace DevExpress.XtraScheduler.Drawing
             : base(appointment)
         {
         }
+
+        /// <summary>The done part of a Gantt bar.</summary>
+        internal Rectangle PercentCompleteBounds => new Rectangle(InnerBounds.X, InnerBounds.Y, InnerBounds.Width * Math.Max(0, Math.Min(100, Appointment.PercentComplete)) / 100, InnerBounds.Height);
     }
 
     public class AppointmentStatusViewInfo
@@ -91,13 +155,37 @@ namespace DevExpress.XtraScheduler.Drawing
         public override void Draw(Graphics graphics)
         {
             var color = Appearance.ForeColor.IsEmpty ? SystemColors.WindowText : Appearance.ForeColor;
-            System.Windows.Forms.TextRenderer.DrawText(graphics, Text, SystemFonts.DefaultFont, Bounds, color,
-                System.Windows.Forms.TextFormatFlags.EndEllipsis | System.Windows.Forms.TextFormatFlags.WordBreak);
+            TextRenderer.DrawText(graphics, Text, SystemFonts.DefaultFont, Bounds, color, TextFormatFlags.EndEllipsis | TextFormatFlags.WordBreak);
+        }
+
+        /// <summary>The size the text needs inside the bounds.</summary>
+        internal Size CalcContentSize(GraphicsCache cache, Rectangle bounds)
+        {
+            var size = TextRenderer.MeasureText(Text ?? string.Empty, SystemFonts.DefaultFont, bounds.Size, TextFormatFlags.WordBreak);
+            return new Size(Math.Min(size.Width, bounds.Width), Math.Min(size.Height, bounds.Height));
         }
     }
 
     public class ViewInfoHorizontalTextItem : ViewInfoTextItem
     {
+    }
+
+    public class ViewInfoImageItem : ViewInfoItem
+    {
+        public ViewInfoImageItem(AppointmentImageInfo imageInfo)
+        {
+            ImageInfo = imageInfo;
+        }
+
+        public AppointmentImageInfo ImageInfo { get; }
+
+        public override void Draw(Graphics graphics)
+        {
+            if (ImageInfo.Image != null)
+            {
+                graphics.DrawImage(ImageInfo.Image, Bounds);
+            }
+        }
     }
 
     public class ViewInfoItemCollection : List<ViewInfoItem>
@@ -111,17 +199,19 @@ namespace DevExpress.XtraScheduler.Drawing
     {
         private readonly Action drawDefault;
 
-        public CustomDrawObjectEventArgs(object objectInfo, Graphics graphics, Rectangle bounds, Action drawDefault)
+        public CustomDrawObjectEventArgs(object objectInfo, GraphicsCache cache, Rectangle bounds, Action drawDefault)
         {
             ObjectInfo = objectInfo;
-            Graphics = graphics;
+            Cache = cache;
             Bounds = bounds;
             this.drawDefault = drawDefault;
         }
 
         public object ObjectInfo { get; }
 
-        public Graphics Graphics { get; }
+        public GraphicsCache Cache { get; }
+
+        public Graphics Graphics => Cache.Graphics;
 
         public Rectangle Bounds { get; }
 
@@ -131,5 +221,10 @@ namespace DevExpress.XtraScheduler.Drawing
         {
             drawDefault();
         }
+    }
+
+    /// <summary>Draws the date navigator's days.</summary>
+    public class DateNavigatorObjectPainter
+    {
     }
 }
