@@ -10,7 +10,7 @@ using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
 using Nortavex.DocumentServer;
-using FormattedTextConverter = Nortavex.DocumentServer.FormattedTextConverter;
+using FormattedTextConverter = Nortavex.Controls.FormattedTextConverter;
 
 namespace Nortavex.Controls
 {

@@ -34,6 +34,29 @@ namespace Nortavex.Controls.ListOfItems
             ViewStyleManager = viewStyleManager;
         }
 
+        /// <summary>
+        /// The grid control, created on first use with a view of type TView: the style manager
+        /// styles the view, the init action given to Init adds its columns, then InitView runs.
+        /// </summary>
+        public virtual Control Control
+        {
+            get
+            {
+                if (IsControlInitialized)
+                {
+                    return control;
+                }
+
+                control = new GridControl();
+                View = (TView)Activator.CreateInstance(typeof(TView), control);
+                control.MainView = View;
+                ViewStyleManager.ApplyStyle(View);
+                initAction?.Invoke();
+                InitView();
+                return control;
+            }
+        }
+
         public virtual void Init(ISkin skin, Color backColor, Action initAction)
         {
             ViewStyleManager.Init(skin, backColor);

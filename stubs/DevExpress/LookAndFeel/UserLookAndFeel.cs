@@ -3,7 +3,7 @@
 // style is kept for the caller only.
 namespace DevExpress.LookAndFeel
 {
-    public class UserLookAndFeel
+    public class UserLookAndFeel : DevExpress.Skins.ISkinProvider
     {
         public bool UseDefaultLookAndFeel { get; set; } = true;
 

@@ -12,6 +12,10 @@ namespace DevExpress.Utils
 
         public Color ForeColor { get; set; }
 
+        public Font Font { get; set; }
+
+        public TextOptions TextOptions { get; } = new TextOptions();
+
         public AppearanceOptions Options { get; } = new AppearanceOptions();
     }
 }

@@ -9,5 +9,9 @@ namespace DevExpress.Utils
         public bool UseBorderColor { get; set; }
 
         public bool UseForeColor { get; set; }
+
+        public bool UseFont { get; set; }
+
+        public bool UseTextOptions { get; set; }
     }
 }

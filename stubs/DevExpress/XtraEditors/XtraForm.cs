@@ -1,9 +1,28 @@
-// Stand-in for DevExpress.XtraEditors.XtraForm (no registry serves DevExpress): a WinForms Form.
+// Stand-in for DevExpress.XtraEditors.XtraForm (no registry serves DevExpress): a WinForms Form
+// with a look-and-feel; the border painter is made once, when the form's handle is created.
+using System;
 using System.Windows.Forms;
+using DevExpress.LookAndFeel;
+using DevExpress.Skins.XtraForm;
 
 namespace DevExpress.XtraEditors
 {
     public class XtraForm : Form
     {
+        public UserLookAndFeel LookAndFeel { get; } = new UserLookAndFeel();
+
+        /// <summary>The painter of the form's border (from CreateFormBorderPainter).</summary>
+        protected FormPainter FormPainter { get; private set; }
+
+        protected virtual FormPainter CreateFormBorderPainter()
+        {
+            return new FormPainter(this, LookAndFeel);
+        }
+
+        protected override void OnHandleCreated(EventArgs e)
+        {
+            base.OnHandleCreated(e);
+            FormPainter = CreateFormBorderPainter();
+        }
     }
 }

@@ -1,6 +1,7 @@
 // Stand-in for DevExpress.XtraLayout.BaseLayoutItem (no registry serves DevExpress): what items
 // and groups of a layout share: text, visibility and the WinForms control that shows them.
 using System.Windows.Forms;
+using Padding = DevExpress.XtraLayout.Utils.Padding;
 using DevExpress.XtraLayout.Utils;
 
 namespace DevExpress.XtraLayout
@@ -43,6 +44,35 @@ namespace DevExpress.XtraLayout
         }
 
         public LayoutControlGroup Parent { get; internal set; }
+
+        public string Name { get; set; }
+
+        /// <summary>Position and size as the designer gave them; the stand-in groups stack their items.</summary>
+        public System.Drawing.Point Location { get; set; }
+
+        public System.Drawing.Size Size { get; set; }
+
+        public System.Drawing.Size MinSize { get; set; }
+
+        public System.Drawing.Size MaxSize { get; set; }
+
+        public SizeConstraintsType SizeConstraintsType { get; set; }
+
+        public Padding Padding
+        {
+            get => padding;
+            set
+            {
+                padding = value;
+                Host.Padding = value;
+            }
+        }
+
+        public Padding Spacing { get; set; }
+
+        public DevExpress.Utils.Locations TextLocation { get; set; }
+
+        private Padding padding;
 
         public OptionsTableLayoutItem OptionsTableLayoutItem => optionsTableLayoutItem ?? (optionsTableLayoutItem = new OptionsTableLayoutItem(() => Parent?.Relayout()));
 

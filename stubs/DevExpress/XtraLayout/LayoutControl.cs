@@ -2,6 +2,7 @@
 // Panel whose Root group fills it and arranges the layout's items (see LayoutControlGroup).
 using System.ComponentModel;
 using System.Windows.Forms;
+using Padding = System.Windows.Forms.Padding;
 using DevExpress.XtraLayout.Utils;
 
 namespace DevExpress.XtraLayout

@@ -7,6 +7,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
+using Padding = System.Windows.Forms.Padding;
 using DevExpress.XtraLayout.Utils;
 
 namespace DevExpress.XtraLayout
@@ -27,7 +28,7 @@ namespace DevExpress.XtraLayout
         public LayoutControlGroup()
         {
             panel = new GroupPanel(this);
-            table = new TableLayoutPanel { Visible = false, Margin = Padding.Empty, Padding = Padding.Empty };
+            table = new TableLayoutPanel { Visible = false, Margin = System.Windows.Forms.Padding.Empty, Padding = System.Windows.Forms.Padding.Empty };
             panel.Controls.Add(table);
         }
 
@@ -274,7 +275,7 @@ namespace DevExpress.XtraLayout
                 }
 
                 item.Host.Dock = DockStyle.Fill;
-                item.Host.Margin = Padding.Empty;
+                item.Host.Margin = System.Windows.Forms.Padding.Empty;
                 table.SetCellPosition(item.Host, new TableLayoutPanelCellPosition(item.OptionsTableLayoutItem.ColumnIndex, item.OptionsTableLayoutItem.RowIndex));
             }
 

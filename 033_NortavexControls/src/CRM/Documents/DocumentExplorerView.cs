@@ -25,8 +25,6 @@ using Nortavex.BW2Client.Extensions.MenuActions;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.MenuActions.MenuItem;
 using Nortavex.ObjectModel;
-using Container = Nortavex.Controls.Explorer.Container;
-using DocumentExplorerViewInfo = Nortavex.Controls.CRM.Documents.ItemInfo.DocumentExplorerViewInfo;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 using ToolBar = OblaTec.BW2Browser.Controls.ToolBar;
 

@@ -5,6 +5,7 @@ using DevExpress.XtraEditors.Controls;
 using DevExpress.XtraEditors.Repository;
 using DevExpress.XtraGrid.Columns;
 using DevExpress.XtraGrid.Views.Base;
+using DevExpress.XtraGrid.Views.Layout;
 using DevExpress.XtraGrid.Views.Layout.Events;
 using DevExpress.XtraLayout;
 using DevExpress.XtraLayout.Utils;
@@ -332,7 +333,7 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Finances
         public Func<object, object> ReceivablesValueColDataFunc { get; set; }
         public Func<object, object> PayableValueColDataFunc { get; set; }
         public Font ColCaptionFont { get; set; }
-        public Padding ValueColumnsPaddings { get; set; }
+        public System.Windows.Forms.Padding ValueColumnsPaddings { get; set; }
         public Image OpenPayableIcon { get; set; }
         public Image OpenReceivablesIcon { get; set; }
         public Action<OverdueReceivablesPaymentsSettingsInfo> SaveWidgetSettingsAction { get; set; }

@@ -1,0 +1,7 @@
+// Stand-in for DevExpress.Utils.VisualEffects.AdornerUIManager (no registry serves DevExpress): the type the parts name; its members follow their callers.
+namespace DevExpress.Utils.VisualEffects
+{
+    public class AdornerUIManager : System.ComponentModel.Component
+    {
+    }
+}

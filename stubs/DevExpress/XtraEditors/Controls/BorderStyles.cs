@@ -1,0 +1,16 @@
+// Stand-in for DevExpress.XtraEditors.Controls.BorderStyles (no registry serves DevExpress): the
+// border an editor or view draws.
+namespace DevExpress.XtraEditors.Controls
+{
+    public enum BorderStyles
+    {
+        Default,
+        NoBorder,
+        Simple,
+        Flat,
+        HotFlat,
+        UltraFlat,
+        Style3D,
+        Office2003,
+    }
+}

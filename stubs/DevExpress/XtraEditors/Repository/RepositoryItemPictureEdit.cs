@@ -1,0 +1,7 @@
+// Stand-in for DevExpress.XtraEditors.Repository.RepositoryItemPictureEdit (no registry serves DevExpress): the type the parts name; its members follow their callers.
+namespace DevExpress.XtraEditors.Repository
+{
+    public class RepositoryItemPictureEdit : RepositoryItem
+    {
+    }
+}

@@ -1,0 +1,194 @@
+// Stand-in for DevExpress.XtraGrid.GridControl (no registry serves DevExpress): a WinForms
+// DataGridView in virtual mode that shows its MainView. The view reads the rows from DataSource
+// (a DataTable, DataView, list or IListSource), filters and sorts them; the control asks it for
+// the columns and the cell texts and passes clicks, keys and painting on to it.
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.Windows.Forms;
+using DevExpress.XtraEditors.Repository;
+using DevExpress.XtraGrid.Views.Base;
+using DevExpress.XtraGrid.Views.Grid;
+using DevExpress.XtraGrid.Views.Layout;
+using DevExpress.XtraGrid.Views.Tile;
+using DevExpress.XtraGrid.Views.WinExplorer;
+
+namespace DevExpress.XtraGrid
+{
+    public class GridControl : DataGridView
+    {
+        private BaseView mainView;
+        private object dataSource;
+        private int updateCount;
+
+        public GridControl()
+        {
+            VirtualMode = true;
+            ReadOnly = true;
+            AllowUserToAddRows = false;
+            AllowUserToDeleteRows = false;
+            AllowUserToResizeRows = false;
+            RowHeadersVisible = false;
+            AutoGenerateColumns = false;
+            SelectionMode = DataGridViewSelectionMode.FullRowSelect;
+            BackgroundColor = SystemColors.Window;
+            BorderStyle = BorderStyle.None;
+            RepositoryItems = new RepositoryItemCollection();
+        }
+
+        /// <summary>The view the control shows; a view set here is also added to ViewCollection.</summary>
+        public BaseView MainView
+        {
+            get => mainView;
+            set
+            {
+                mainView = value;
+                if (value != null)
+                {
+                    value.GridControl = this;
+                    if (!ViewCollection.Contains(value))
+                    {
+                        ViewCollection.Add(value);
+                    }
+
+                    (value as ColumnView)?.OnDataSourceChanged();
+                }
+            }
+        }
+
+        public List<BaseView> ViewCollection { get; } = new List<BaseView>();
+
+        public RepositoryItemCollection RepositoryItems { get; }
+
+        public bool ShowOnlyPredefinedDetails { get; set; }
+
+        public new object DataSource
+        {
+            get => dataSource;
+            set
+            {
+                dataSource = value;
+                (mainView as ColumnView)?.OnDataSourceChanged();
+            }
+        }
+
+        internal bool IsUpdateLocked => updateCount > 0;
+
+        public void BeginUpdate()
+        {
+            updateCount++;
+        }
+
+        public void EndUpdate()
+        {
+            if (updateCount > 0 && --updateCount == 0)
+            {
+                (mainView as ColumnView)?.RefreshData();
+            }
+        }
+
+        public void RefreshDataSource()
+        {
+            (mainView as ColumnView)?.OnDataSourceChanged();
+        }
+
+        /// <summary>A new view of the named kind ("GridView", "LayoutView", "TileView", "WinExplorerView") on this control.</summary>
+        public BaseView CreateView(string viewName)
+        {
+            switch (viewName)
+            {
+                case "GridView":
+                    return new GridView(this);
+                case "LayoutView":
+                    return new LayoutView(this);
+                case "TileView":
+                    return new TileView(this);
+                case "WinExplorerView":
+                    return new WinExplorerView(this);
+                default:
+                    throw new ArgumentException("Unknown view " + viewName, nameof(viewName));
+            }
+        }
+
+        protected override void OnCellValueNeeded(DataGridViewCellValueEventArgs e)
+        {
+            base.OnCellValueNeeded(e);
+            if (mainView is ColumnView view)
+            {
+                e.Value = view.GetDisplayCellValue(e.RowIndex, e.ColumnIndex);
+            }
+        }
+
+        protected override void OnCellPainting(DataGridViewCellPaintingEventArgs e)
+        {
+            base.OnCellPainting(e);
+            if (!e.Handled && mainView is ColumnView view && e.RowIndex >= 0 && e.ColumnIndex >= 0)
+            {
+                view.OnCellPainting(e);
+            }
+        }
+
+        protected override void OnRowPrePaint(DataGridViewRowPrePaintEventArgs e)
+        {
+            base.OnRowPrePaint(e);
+            (mainView as ColumnView)?.OnRowPrePaint(e);
+        }
+
+        protected override void OnCellMouseClick(DataGridViewCellMouseEventArgs e)
+        {
+            base.OnCellMouseClick(e);
+            (mainView as ColumnView)?.OnCellMouseClick(e);
+        }
+
+        protected override void OnCellMouseDoubleClick(DataGridViewCellMouseEventArgs e)
+        {
+            base.OnCellMouseDoubleClick(e);
+            (mainView as ColumnView)?.OnCellMouseDoubleClick(e);
+        }
+
+        protected override void OnColumnHeaderMouseClick(DataGridViewCellMouseEventArgs e)
+        {
+            base.OnColumnHeaderMouseClick(e);
+            (mainView as ColumnView)?.OnColumnHeaderMouseClick(e);
+        }
+
+        protected override void OnMouseDown(MouseEventArgs e)
+        {
+            base.OnMouseDown(e);
+            mainView?.RaiseMouseDown(e);
+        }
+
+        protected override void OnMouseUp(MouseEventArgs e)
+        {
+            base.OnMouseUp(e);
+            mainView?.RaiseMouseUp(e);
+        }
+
+        protected override void OnDoubleClick(EventArgs e)
+        {
+            base.OnDoubleClick(e);
+            mainView?.RaiseDoubleClick(e);
+        }
+
+        protected override void OnKeyDown(KeyEventArgs e)
+        {
+            base.OnKeyDown(e);
+            mainView?.RaiseKeyDown(e);
+        }
+
+        protected override void OnSelectionChanged(EventArgs e)
+        {
+            base.OnSelectionChanged(e);
+            (mainView as ColumnView)?.OnGridSelectionChanged();
+        }
+
+        protected override void OnScroll(ScrollEventArgs e)
+        {
+            base.OnScroll(e);
+            if (e.ScrollOrientation == ScrollOrientation.VerticalScroll)
+            {
+                (mainView as ColumnView)?.OnTopRowChanged();
+            }
+        }
+    }
+}

@@ -1,0 +1,63 @@
+// Stand-in for the option classes of DevExpress.XtraGrid.Views.Base.ColumnView (no registry
+// serves DevExpress): behaviour, selection, find panel and filter settings of a view.
+using DevExpress.Utils;
+
+namespace DevExpress.XtraGrid.Views.Base
+{
+    public class ColumnViewOptionsBehavior
+    {
+        public bool Editable { get; set; } = true;
+
+        public bool ReadOnly { get; set; }
+
+        public bool AllowIncrementalSearch { get; set; }
+    }
+
+    public class ColumnViewOptionsSelection
+    {
+        public bool MultiSelect { get; set; }
+
+        public bool EnableAppearanceFocusedRow { get; set; } = true;
+
+        public bool EnableAppearanceFocusedCell { get; set; } = true;
+
+        public bool EnableAppearanceHideSelection { get; set; } = true;
+    }
+
+    public class ColumnViewOptionsFind
+    {
+        public bool AlwaysVisible { get; set; }
+
+        public bool AllowFindPanel { get; set; } = true;
+
+        public bool AllowMruItems { get; set; } = true;
+
+        public bool ShowCloseButton { get; set; } = true;
+
+        public FindMode FindMode { get; set; }
+
+        public string FindNullPrompt { get; set; }
+
+        public int FindDelay { get; set; } = 1000;
+    }
+
+    public class ColumnViewOptionsFilter
+    {
+        public bool AllowFilterEditor { get; set; } = true;
+
+        public DefaultBoolean AllowAutoFilterConditionChange { get; set; } = DefaultBoolean.Default;
+
+        public int ColumnFilterPopupRowCount { get; set; } = 20;
+
+        public int ColumnFilterPopupMaxRecordsCount { get; set; } = -1;
+
+        public bool AllowColumnMRUFilterList { get; set; } = true;
+    }
+
+    public enum FindMode
+    {
+        Default,
+        Always,
+        FindClick,
+    }
+}

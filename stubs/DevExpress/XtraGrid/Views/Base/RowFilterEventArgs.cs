@@ -1,0 +1,23 @@
+// Stand-in for DevExpress.XtraGrid.Views.Base.RowFilterEventArgs (no registry serves DevExpress):
+// a row about to be shown or hidden by the filter; a handler that sets Handled decides Visible.
+using System;
+
+namespace DevExpress.XtraGrid.Views.Base
+{
+    public class RowFilterEventArgs : EventArgs
+    {
+        public RowFilterEventArgs(int listSourceRow, bool visible)
+        {
+            ListSourceRow = listSourceRow;
+            Visible = visible;
+        }
+
+        public int ListSourceRow { get; }
+
+        public bool Visible { get; set; }
+
+        public bool Handled { get; set; }
+    }
+
+    public delegate void RowFilterEventHandler(object sender, RowFilterEventArgs e);
+}

@@ -1,0 +1,55 @@
+// Stand-in for the option classes of DevExpress.XtraGrid.Views.Grid.GridView (no registry serves
+// DevExpress): what the table view shows and lets the user do.
+namespace DevExpress.XtraGrid.Views.Grid
+{
+    public class GridOptionsView
+    {
+        public bool ShowGroupPanel { get; set; } = true;
+
+        public bool ShowGroupedColumns { get; set; }
+
+        public bool ShowIndicator { get; set; } = true;
+
+        public bool ShowAutoFilterRow { get; set; }
+
+        public bool ShowColumnHeaders { get; set; } = true;
+
+        public bool ShowHorizontalLines { get; set; } = true;
+
+        public bool ShowVerticalLines { get; set; } = true;
+
+        public bool ColumnAutoWidth { get; set; } = true;
+
+        public bool EnableAppearanceEvenRow { get; set; }
+
+        public bool EnableAppearanceOddRow { get; set; }
+
+        public bool RowAutoHeight { get; set; }
+    }
+
+    public class GridOptionsCustomization
+    {
+        public bool AllowGroup { get; set; } = true;
+
+        public bool AllowFilter { get; set; } = true;
+
+        public bool AllowSort { get; set; } = true;
+
+        public bool AllowColumnMoving { get; set; } = true;
+
+        public bool AllowColumnResizing { get; set; } = true;
+
+        public bool AllowQuickHideColumns { get; set; } = true;
+    }
+
+    public class GridOptionsMenu
+    {
+        public bool EnableColumnMenu { get; set; } = true;
+
+        public bool EnableGroupPanelMenu { get; set; } = true;
+
+        public bool ShowAutoFilterRowItem { get; set; } = true;
+
+        public bool ShowGroupSortSummaryItems { get; set; } = true;
+    }
+}

@@ -1,0 +1,17 @@
+// Stand-in for DevExpress.XtraGrid.Views.Grid.RowClickEventArgs (no registry serves DevExpress):
+// a mouse click on a grid row, with its row handle.
+using System.Windows.Forms;
+
+namespace DevExpress.XtraGrid.Views.Grid
+{
+    public class RowClickEventArgs : MouseEventArgs
+    {
+        public RowClickEventArgs(MouseEventArgs e, int rowHandle)
+            : base(e.Button, e.Clicks, e.X, e.Y, e.Delta)
+        {
+            RowHandle = rowHandle;
+        }
+
+        public int RowHandle { get; }
+    }
+}

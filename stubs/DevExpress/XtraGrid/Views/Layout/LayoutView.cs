@@ -1,0 +1,131 @@
+// Stand-in for DevExpress.XtraGrid.Views.Layout.LayoutView (no registry serves DevExpress): the card
+// view of a GridControl. The stand-in shows each card as a row of the grid's DataGridView; a click
+// on a card raises CardClick and, on a field, FieldValueClick.
+using System.Drawing;
+using System.Windows.Forms;
+using DevExpress.Utils;
+using DevExpress.XtraGrid.Columns;
+using DevExpress.XtraGrid.Views.Base;
+using DevExpress.XtraGrid.Views.Layout.Events;
+
+namespace DevExpress.XtraGrid.Views.Layout
+{
+    public class LayoutView : ColumnView
+    {
+        public LayoutView()
+        {
+        }
+
+        public LayoutView(GridControl grid)
+            : base(grid)
+        {
+        }
+
+        public event CardClickEventHandler CardClick;
+        public event FieldValueClickEventHandler FieldValueClick;
+
+        public LayoutViewOptionsView OptionsView { get; } = new LayoutViewOptionsView();
+
+        public LayoutViewOptionsSingleRecordMode OptionsSingleRecordMode { get; } = new LayoutViewOptionsSingleRecordMode();
+
+        public LayoutViewAppearances Appearance { get; } = new LayoutViewAppearances();
+
+        public Size CardMinSize { get; set; } = new Size(200, 20);
+
+        public string CardCaptionFormat { get; set; }
+
+        public int CardVertInterval { get; set; }
+
+        public Control ActiveEditor => GridControl?.EditingControl;
+
+        protected internal override GridColumn CreateColumn() => new LayoutViewColumn();
+
+        internal override void OnCellMouseClick(DataGridViewCellMouseEventArgs e)
+        {
+            if (e.RowIndex < 0)
+            {
+                return;
+            }
+
+            CardClick?.Invoke(this, new CardClickEventArgs(e.RowIndex, e.Button, e.Clicks, new Point(e.X, e.Y)));
+            if (e.ColumnIndex >= 0 && GridControl.Columns[e.ColumnIndex].Tag is GridColumn column)
+            {
+                FieldValueClick?.Invoke(this, new FieldValueClickEventArgs(e.RowIndex, column, GetRowCellValue(e.RowIndex, column), e.Button, e.Clicks, new Point(e.X, e.Y)));
+            }
+        }
+    }
+
+    public enum LayoutViewMode
+    {
+        SingleRecord,
+        Row,
+        Column,
+        MultiRow,
+        MultiColumn,
+        Carousel,
+    }
+
+    public class LayoutViewOptionsView
+    {
+        public LayoutViewMode ViewMode { get; set; } = LayoutViewMode.MultiRow;
+
+        public bool ShowCardCaption { get; set; } = true;
+
+        public bool ShowHeaderPanel { get; set; } = true;
+
+        public bool AllowHotTrackFields { get; set; } = true;
+
+        public bool ShowCardExpandButton { get; set; } = true;
+
+        public bool ShowCardLines { get; set; } = true;
+
+        public bool ShowFieldHints { get; set; } = true;
+
+        public CardsAlignment CardsAlignment { get; set; }
+
+        public ContentAlignment ContentAlignment { get; set; } = ContentAlignment.TopLeft;
+
+        public FocusRectStyle FocusRectStyle { get; set; }
+
+        public bool ShowCardFieldBorders { get; set; }
+    }
+
+    public enum CardsAlignment
+    {
+        Center,
+        Near,
+        Far,
+    }
+
+    public enum FocusRectStyle
+    {
+        Default,
+        None,
+        CardFocusBorder,
+        OneColor,
+    }
+
+    public class LayoutViewOptionsSingleRecordMode
+    {
+        public bool StretchCardToViewWidth { get; set; }
+
+        public bool StretchCardToViewHeight { get; set; }
+    }
+
+    public class LayoutViewAppearances
+    {
+        public AppearanceObject Card { get; } = new AppearanceObject();
+
+        public AppearanceObject FocusedCardCaption { get; } = new AppearanceObject();
+
+        public AppearanceObject CardCaption { get; } = new AppearanceObject();
+
+        public AppearanceObject FieldValue { get; } = new AppearanceObject();
+
+        public AppearanceObject FieldCaption { get; } = new AppearanceObject();
+
+        public AppearanceObject ViewBackground { get; } = new AppearanceObject();
+
+        public AppearanceObject SelectedCardCaption { get; } = new AppearanceObject();
+    }
+}

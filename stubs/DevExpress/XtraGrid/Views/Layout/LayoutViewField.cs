@@ -1,0 +1,10 @@
+// Stand-in for DevExpress.XtraGrid.Views.Layout.LayoutViewField (no registry serves DevExpress):
+// the layout item that places a field on the cards of a LayoutView.
+using DevExpress.XtraLayout;
+
+namespace DevExpress.XtraGrid.Views.Layout
+{
+    public class LayoutViewField : LayoutControlItem
+    {
+    }
+}

@@ -1,0 +1,252 @@
+// Stand-in for the parts of DevExpress.XtraGrid.Views.Tile.TileView (no registry serves
+// DevExpress): its options, the columns that play a part in a tile, the tile template, the Kanban
+// groups and the event arguments of its events.
+using System;
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.Drawing;
+using System.Windows.Forms;
+using DevExpress.Utils;
+using DevExpress.XtraGrid.Columns;
+
+namespace DevExpress.XtraGrid.Views.Tile
+{
+    public enum TileViewLayoutMode
+    {
+        Default,
+        List,
+        Kanban,
+    }
+
+    public class TileViewOptionsTiles
+    {
+        public TileViewLayoutMode LayoutMode { get; set; }
+
+        public Size ItemSize { get; set; } = new Size(248, 124);
+
+        public int RowCount { get; set; }
+
+        public int ColumnCount { get; set; }
+
+        public Orientation Orientation { get; set; }
+
+        public Padding Padding { get; set; }
+
+        public Padding ItemPadding { get; set; }
+
+        public int IndentBetweenItems { get; set; }
+
+        public int IndentBetweenGroups { get; set; }
+
+        public DefaultBoolean HighlightFocusedTileOnGridLoad { get; set; }
+
+        public bool ShowGroupText { get; set; } = true;
+
+        public bool VerticalContentAlignment { get; set; }
+    }
+
+    public class TileViewOptionsKanban
+    {
+        public List<KanbanGroup> Groups { get; } = new List<KanbanGroup>();
+
+        public DefaultBoolean ShowGroupBackground { get; set; }
+
+        public Size GroupFooterButtonSize { get; set; }
+    }
+
+    public class TileViewOptionsDragDrop
+    {
+        public bool AllowDrag { get; set; }
+
+        public DefaultBoolean AllowDrop { get; set; }
+    }
+
+    public class TileViewOptionsView
+    {
+        public bool ShowViewCaption { get; set; }
+    }
+
+    public class TileViewColumns
+    {
+        public GridColumn GroupColumn { get; set; }
+
+        public GridColumn CheckedColumn { get; set; }
+
+        public GridColumn BackgroundImageColumn { get; set; }
+    }
+
+    public class TileViewAppearances
+    {
+        public AppearanceObject ItemNormal { get; } = new AppearanceObject();
+
+        public AppearanceObject ItemFocused { get; } = new AppearanceObject();
+
+        public AppearanceObject ItemSelected { get; } = new AppearanceObject();
+
+        public AppearanceObject ItemHovered { get; } = new AppearanceObject();
+
+        public AppearanceObject GroupText { get; } = new AppearanceObject();
+
+        public AppearanceObject EmptySpace { get; } = new AppearanceObject();
+    }
+
+    /// <summary>A group (column) of a Kanban board: the group column's value that puts a tile into it, and its footer button.</summary>
+    public class KanbanGroup
+    {
+        public string Caption { get; set; }
+
+        public object GroupValue { get; set; }
+
+        public bool Visible { get; set; } = true;
+
+        public KanbanGroupFooterButton FooterButton { get; } = new KanbanGroupFooterButton();
+    }
+
+    public class KanbanGroupFooterButton
+    {
+        public DefaultBoolean Visible { get; set; } = DefaultBoolean.Default;
+
+        public string Text { get; set; }
+    }
+
+    /// <summary>One element of a tile: the column it shows, or a text or image.</summary>
+    public class TileViewItemElement
+    {
+        public GridColumn Column { get; set; }
+
+        public string Name { get; set; }
+
+        public string Text { get; set; }
+
+        public Image Image { get; set; }
+
+        public string RowIndexText { get; set; }
+
+        public int RowIndex { get; set; }
+
+        public int ColumnIndex { get; set; }
+
+        public AppearanceObject Appearance { get; } = new AppearanceObject();
+
+        public bool Visible { get; set; } = true;
+    }
+
+    public class TileViewItemElementCollection : Collection<TileViewItemElement>
+    {
+        public void AddRange(TileViewItemElement[] elements)
+        {
+            foreach (var element in elements)
+            {
+                Add(element);
+            }
+        }
+    }
+
+    public class TableRowDefinition
+    {
+        public int Length { get; set; }
+    }
+
+    public class TableColumnDefinition
+    {
+        public int Length { get; set; }
+    }
+
+    public class TableSpan
+    {
+        public int RowIndex { get; set; }
+
+        public int ColumnIndex { get; set; }
+
+        public int RowSpan { get; set; } = 1;
+
+        public int ColumnSpan { get; set; } = 1;
+    }
+
+    public class TileViewItemClickEventArgs : EventArgs
+    {
+        public TileViewItemClickEventArgs(int rowHandle)
+        {
+            RowHandle = rowHandle;
+        }
+
+        public int RowHandle { get; }
+    }
+
+    public delegate void TileViewItemClickEventHandler(object sender, TileViewItemClickEventArgs e);
+
+    public class TileViewItem
+    {
+        public string Name { get; set; }
+
+        public TileViewItemElementCollection Elements { get; } = new TileViewItemElementCollection();
+    }
+
+    public class TileViewItemCustomizeEventArgs : EventArgs
+    {
+        public TileViewItemCustomizeEventArgs(int rowHandle, TileViewItem item)
+        {
+            RowHandle = rowHandle;
+            Item = item;
+        }
+
+        public int RowHandle { get; }
+
+        public TileViewItem Item { get; }
+    }
+
+    public delegate void TileViewItemCustomizeEventHandler(object sender, TileViewItemCustomizeEventArgs e);
+
+    public class GroupFooterButtonClickEventArgs : EventArgs
+    {
+        public GroupFooterButtonClickEventArgs(object groupValue)
+        {
+            GroupValue = groupValue;
+        }
+
+        public object GroupValue { get; }
+    }
+
+    public delegate void GroupFooterButtonClickEventHandler(object sender, GroupFooterButtonClickEventArgs e);
+
+    public class GroupHeaderContextButtonClickEventArgs : EventArgs
+    {
+        public GroupHeaderContextButtonClickEventArgs(object groupValue)
+        {
+            GroupValue = groupValue;
+        }
+
+        public object GroupValue { get; }
+    }
+
+    public delegate void GroupHeaderContextButtonClickEventHandler(object sender, GroupHeaderContextButtonClickEventArgs e);
+
+    public class BeforeItemDragEventArgs : EventArgs
+    {
+        public BeforeItemDragEventArgs(int rowHandle)
+        {
+            RowHandle = rowHandle;
+        }
+
+        public int RowHandle { get; }
+
+        public bool Cancel { get; set; }
+    }
+
+    public delegate void BeforeItemDragEventHandler(object sender, BeforeItemDragEventArgs e);
+
+    public class ItemDropEventArgs : EventArgs
+    {
+        public ItemDropEventArgs(int rowHandle, object groupColumnValue)
+        {
+            RowHandle = rowHandle;
+            GroupColumnValue = groupColumnValue;
+        }
+
+        public int RowHandle { get; }
+
+        public object GroupColumnValue { get; }
+    }
+
+    public delegate void ItemDropEventHandler(object sender, ItemDropEventArgs e);
+}
