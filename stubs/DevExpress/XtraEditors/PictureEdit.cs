@@ -1,7 +1,35 @@
-// Stand-in for DevExpress.XtraEditors.PictureEdit (no registry serves DevExpress): the type the parts name; its members follow their callers.
+// Stand-in for DevExpress.XtraEditors.PictureEdit (no registry serves DevExpress): a WinForms
+// PictureBox; EditValue is its image (an Image, or the bytes of one).
+using System;
+using System.Drawing;
+using System.IO;
+using System.Windows.Forms;
+using DevExpress.XtraEditors.Controls;
+using DevExpress.XtraEditors.Repository;
+
 namespace DevExpress.XtraEditors
 {
-    public class PictureEdit : System.Windows.Forms.PictureBox
+    public class PictureEdit : PictureBox
     {
+        public event EventHandler EditValueChanged;
+
+        public RepositoryItemPictureEdit Properties { get; } = new RepositoryItemPictureEdit();
+
+        public object EditValue
+        {
+            get => Image;
+            set
+            {
+                Image = value is byte[] bytes && bytes.Length > 0 ? Image.FromStream(new MemoryStream(bytes)) : value as Image;
+                EditValueChanged?.Invoke(this, EventArgs.Empty);
+            }
+        }
+
+        protected override void OnPaint(PaintEventArgs pe)
+        {
+            SizeMode = Properties.SizeMode == PictureSizeMode.Stretch ? PictureBoxSizeMode.StretchImage
+                : Properties.SizeMode == PictureSizeMode.Clip ? PictureBoxSizeMode.Normal : PictureBoxSizeMode.Zoom;
+            base.OnPaint(pe);
+        }
     }
 }

@@ -1,37 +1,45 @@
-// Stand-in for DevExpress.XtraEditors.SpinEdit (no registry serves DevExpress): a WinForms
-// NumericUpDown whose EditValue is its value (bindable: EditValueChanged follows ValueChanged).
-// A value outside MinValue..MaxValue is brought to the nearest limit.
+// Stand-in for DevExpress.XtraEditors.SpinEdit (no registry serves DevExpress): a number editor on
+// a WinForms NumericUpDown whose EditValue is its value (bindable: EditValueChanged follows
+// ValueChanged). A value outside MinValue..MaxValue is brought to the nearest limit.
 using System;
 using System.Windows.Forms;
 using DevExpress.XtraEditors.Repository;
 
 namespace DevExpress.XtraEditors
 {
-    public class SpinEdit : NumericUpDown
+    public class SpinEdit : BaseEdit
     {
+        private readonly NumericUpDown numeric;
+
         public SpinEdit()
+            : this(new NumericUpDown())
         {
-            Properties = new RepositoryItemSpinEdit(this);
         }
 
-        public event EventHandler EditValueChanged;
-
-        public object EditValue
+        private SpinEdit(NumericUpDown numeric)
+            : base(numeric)
         {
-            get => Value;
+            this.numeric = numeric;
+            Properties = new RepositoryItemSpinEdit(numeric);
+            numeric.ValueChanged += (s, e) => OnEditValueChanged();
+        }
+
+        public override object EditValue
+        {
+            get => numeric.Value;
             set
             {
                 var number = value == null || value is DBNull ? 0m : Convert.ToDecimal(value);
-                Value = Math.Min(Maximum, Math.Max(Minimum, number));
+                numeric.Value = Math.Min(numeric.Maximum, Math.Max(numeric.Minimum, number));
             }
         }
 
-        public RepositoryItemSpinEdit Properties { get; }
-
-        protected override void OnValueChanged(EventArgs e)
+        public decimal Value
         {
-            base.OnValueChanged(e);
-            EditValueChanged?.Invoke(this, EventArgs.Empty);
+            get => numeric.Value;
+            set => EditValue = value;
         }
+
+        public RepositoryItemSpinEdit Properties { get; }
     }
 }

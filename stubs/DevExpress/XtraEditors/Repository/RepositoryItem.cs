@@ -1,21 +1,110 @@
 // Stand-in for DevExpress.XtraEditors.Repository.RepositoryItem (no registry serves DevExpress):
 // an editor's settings, kept apart from the editor control; in a grid column it formats the
 // column's values.
+using System;
+using System.ComponentModel;
+using System.Windows.Forms;
 using DevExpress.LookAndFeel;
 using DevExpress.Utils;
+using DevExpress.XtraEditors.Controls;
 
 namespace DevExpress.XtraEditors.Repository
 {
     public class RepositoryItem
     {
+        private int updateCount;
+
+        public event CancelEventHandler Validating;
+        public event EventHandler EditValueChanged;
+        public event ChangingEventHandler EditValueChanging;
+
         public UserLookAndFeel LookAndFeel { get; } = new UserLookAndFeel();
 
         public string Name { get; set; }
 
+        public bool ReadOnly { get; set; }
+
+        public bool AllowFocused { get; set; } = true;
+
+        public bool AutoHeight { get; set; } = true;
+
+        public bool UseReadOnlyAppearance { get; set; } = true;
+
+        public string NullText { get; set; } = string.Empty;
+
+        public BorderStyles BorderStyle { get; set; }
+
+        public ContextMenuStrip ContextMenuStrip { get; set; }
+
+        public ContextMenu ContextMenu { get; set; }
+
+        public AppearanceObject Appearance { get; } = new AppearanceObject();
+
+        public AppearanceObject AppearanceReadOnly { get; } = new AppearanceObject();
+
+        public AppearanceObject AppearanceFocused { get; } = new AppearanceObject();
+
+        public AppearanceObject AppearanceDisabled { get; } = new AppearanceObject();
+
+        protected bool IsLoading => updateCount > 0;
+
+        public void BeginUpdate()
+        {
+            updateCount++;
+        }
+
+        public void EndUpdate()
+        {
+            if (updateCount > 0 && --updateCount == 0)
+            {
+                OnPropertiesChanged();
+            }
+        }
+
+        /// <summary>Takes over the settings of another item of the same kind.</summary>
+        public virtual void Assign(RepositoryItem item)
+        {
+            if (item == null)
+            {
+                return;
+            }
+
+            ReadOnly = item.ReadOnly;
+            AllowFocused = item.AllowFocused;
+            NullText = item.NullText;
+            BorderStyle = item.BorderStyle;
+        }
+
         /// <summary>The text a cell using this item shows for the value.</summary>
         public virtual string GetDisplayText(FormatInfo format, object editValue)
         {
-            return format == null ? editValue?.ToString() ?? string.Empty : format.GetDisplayText(editValue);
+            if (editValue == null || editValue == DBNull.Value)
+            {
+                return NullText ?? string.Empty;
+            }
+
+            return format == null ? editValue.ToString() : format.GetDisplayText(editValue);
+        }
+
+        protected virtual void OnPropertiesChanged()
+        {
+        }
+
+        internal bool RaiseValidating(CancelEventArgs e)
+        {
+            Validating?.Invoke(this, e);
+            return !e.Cancel;
+        }
+
+        internal bool RaiseEditValueChanging(object sender, ChangingEventArgs e)
+        {
+            EditValueChanging?.Invoke(sender, e);
+            return !e.Cancel;
+        }
+
+        internal void RaiseEditValueChanged(object sender)
+        {
+            EditValueChanged?.Invoke(sender, EventArgs.Empty);
         }
     }
 }

@@ -14,12 +14,16 @@ namespace DevExpress.XtraGrid.Views.Layout
     {
         public LayoutView()
         {
+            Columns = new LayoutViewColumnCollection(base.Columns);
         }
 
         public LayoutView(GridControl grid)
             : base(grid)
         {
+            Columns = new LayoutViewColumnCollection(base.Columns);
         }
+
+        public new LayoutViewColumnCollection Columns { get; }
 
         public event CardClickEventHandler CardClick;
         public event FieldValueClickEventHandler FieldValueClick;

@@ -10,6 +10,7 @@ using DevExpress.Data;
 using DevExpress.Utils;
 using DevExpress.XtraGrid.Columns;
 using DevExpress.XtraGrid.Views.Base;
+using DevExpress.XtraEditors.TableLayout;
 
 namespace DevExpress.XtraGrid.Views.Tile
 {

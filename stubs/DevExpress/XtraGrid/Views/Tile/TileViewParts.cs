@@ -142,27 +142,6 @@ namespace DevExpress.XtraGrid.Views.Tile
         }
     }
 
-    public class TableRowDefinition
-    {
-        public int Length { get; set; }
-    }
-
-    public class TableColumnDefinition
-    {
-        public int Length { get; set; }
-    }
-
-    public class TableSpan
-    {
-        public int RowIndex { get; set; }
-
-        public int ColumnIndex { get; set; }
-
-        public int RowSpan { get; set; } = 1;
-
-        public int ColumnSpan { get; set; } = 1;
-    }
-
     public class TileViewItemClickEventArgs : EventArgs
     {
         public TileViewItemClickEventArgs(int rowHandle)

@@ -1,0 +1,25 @@
+// Stand-in for DevExpress.XtraEditors.ImageComboBoxEdit (no registry serves DevExpress): a combo
+// box of image combo box items; EditValue is the selected item's value.
+using System;
+using System.Linq;
+using DevExpress.XtraEditors.Controls;
+using DevExpress.XtraEditors.Repository;
+
+namespace DevExpress.XtraEditors
+{
+    public class ImageComboBoxEdit : ComboBoxEdit
+    {
+        public ImageComboBoxEdit()
+            : base(new RepositoryItemImageComboBox())
+        {
+        }
+
+        public new RepositoryItemImageComboBox Properties => (RepositoryItemImageComboBox)base.Properties;
+
+        public new object EditValue
+        {
+            get => (SelectedItem as ImageComboBoxItem)?.Value;
+            set => base.EditValue = Properties.Items.OfType<ImageComboBoxItem>().FirstOrDefault(i => Equals(i.Value, value));
+        }
+    }
+}

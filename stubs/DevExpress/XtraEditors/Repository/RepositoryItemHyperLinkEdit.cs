@@ -1,0 +1,11 @@
+// Stand-in for DevExpress.XtraEditors.Repository.RepositoryItemHyperLinkEdit (no registry serves
+// DevExpress): a text editor whose value is shown as a link.
+namespace DevExpress.XtraEditors.Repository
+{
+    public class RepositoryItemHyperLinkEdit : RepositoryItemButtonEdit
+    {
+        public string Caption { get; set; }
+
+        public bool SingleClick { get; set; }
+    }
+}

@@ -1,0 +1,14 @@
+// Stand-in for DevExpress.XtraGrid.Columns.LayoutViewColumn (no registry serves DevExpress):
+// a field of the cards of a LayoutView, with the layout item that places it on the card.
+using DevExpress.XtraGrid.Views.Base;
+using DevExpress.XtraGrid.Views.Layout;
+
+namespace DevExpress.XtraGrid.Columns
+{
+    public class LayoutViewColumn : GridColumn
+    {
+        public LayoutViewField LayoutViewField { get; } = new LayoutViewField();
+
+        public ShowButtonModeEnum ShowButtonMode { get; set; }
+    }
+}

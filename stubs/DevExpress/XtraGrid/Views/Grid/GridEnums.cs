@@ -1,0 +1,28 @@
+// Stand-in for enumerations of DevExpress.XtraGrid.Views.Grid (no registry serves DevExpress):
+// multi-selection modes, group footers and scroll styles of a table view.
+using System;
+
+namespace DevExpress.XtraGrid.Views.Grid
+{
+    public enum GridMultiSelectMode
+    {
+        RowSelect,
+        CellSelect,
+        CheckBoxRowSelect,
+    }
+
+    public enum GroupFooterShowMode
+    {
+        Hidden,
+        VisibleIfExpanded,
+        VisibleAlways,
+    }
+
+    [Flags]
+    public enum ScrollStyleFlags
+    {
+        None = 0,
+        LiveVertScroll = 1,
+        LiveHorzScroll = 2,
+    }
+}
