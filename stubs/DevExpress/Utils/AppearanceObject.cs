@@ -6,7 +6,14 @@ namespace DevExpress.Utils
 {
     public class AppearanceObject
     {
+        public static Font DefaultFont => System.Windows.Forms.Control.DefaultFont;
+
         public Color BackColor { get; set; }
+
+        public Color BackColor2 { get; set; }
+
+        /// <summary>Points added to the font size the element is painted with.</summary>
+        public int FontSizeDelta { get; set; }
 
         public Color BorderColor { get; set; }
 

@@ -13,5 +13,7 @@ namespace DevExpress.Utils
         public bool UseFont { get; set; }
 
         public bool UseTextOptions { get; set; }
+
+        public bool UseImage { get; set; }
     }
 }

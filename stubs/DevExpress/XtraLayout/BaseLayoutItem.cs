@@ -43,7 +43,22 @@ namespace DevExpress.XtraLayout
             }
         }
 
-        public LayoutControlGroup Parent { get; internal set; }
+        public LayoutControlGroup Parent
+        {
+            get => parent;
+            internal set
+            {
+                parent = value;
+                if (!paintHooked && Host != null)
+                {
+                    paintHooked = true;
+                    Host.Paint += OnHostPaint;
+                }
+            }
+        }
+
+        private LayoutControlGroup parent;
+        private bool paintHooked;
 
         public string Name { get; set; }
 
@@ -72,6 +87,16 @@ namespace DevExpress.XtraLayout
 
         public DevExpress.Utils.Locations TextLocation { get; set; }
 
+        public bool AllowHotTrack { get; set; }
+
+        public string CustomizationFormText { get; set; }
+
+        public bool StartNewLine { get; set; }
+
+        public DevExpress.Utils.AppearanceObject AppearanceItemCaption { get; } = new DevExpress.Utils.AppearanceObject();
+
+        public BaseLayoutItemImageOptions ImageOptions { get; } = new BaseLayoutItemImageOptions();
+
         private Padding padding;
 
         public OptionsTableLayoutItem OptionsTableLayoutItem => optionsTableLayoutItem ?? (optionsTableLayoutItem = new OptionsTableLayoutItem(() => Parent?.Relayout()));
@@ -89,8 +114,25 @@ namespace DevExpress.XtraLayout
         /// <summary>True when the item takes a share of the height left over in its group.</summary>
         internal abstract bool Stretches { get; }
 
+        /// <summary>Lets the layout control's CustomDraw handlers paint over the item.</summary>
+        private void OnHostPaint(object sender, PaintEventArgs e)
+        {
+            for (var control = Host.Parent; control != null; control = control.Parent)
+            {
+                if (control is LayoutControl layoutControl)
+                {
+                    layoutControl.RaiseCustomDraw(new ItemCustomDrawEventArgs(this, Host, e.Graphics));
+                    return;
+                }
+            }
+        }
+
+        /// <summary>Run when Text changes (a tab page follows its group's text).</summary>
+        internal System.Action TextChangedAction { get; set; }
+
         internal virtual void OnAppearanceChanged()
         {
+            TextChangedAction?.Invoke();
             Host.PerformLayout();
             Host.Invalidate();
             Parent?.Relayout();

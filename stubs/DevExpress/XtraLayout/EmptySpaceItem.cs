@@ -1,14 +1,13 @@
 // Stand-in for DevExpress.XtraLayout.EmptySpaceItem (no registry serves DevExpress): free space in
-// a layout, shown by an empty WinForms Panel that takes the height left over.
-using System.Windows.Forms;
-
+// a layout: an item without caption or control that takes the height left over.
 namespace DevExpress.XtraLayout
 {
-    public class EmptySpaceItem : BaseLayoutItem
+    public class EmptySpaceItem : LayoutControlItem
     {
-        private readonly Panel panel = new Panel();
-
-        internal override Control Host => panel;
+        public EmptySpaceItem()
+        {
+            TextVisible = false;
+        }
 
         internal override int PreferredHeight => 10;
 

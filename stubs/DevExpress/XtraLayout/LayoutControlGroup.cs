@@ -12,7 +12,7 @@ using DevExpress.XtraLayout.Utils;
 
 namespace DevExpress.XtraLayout
 {
-    public class LayoutControlGroup : BaseLayoutItem
+    public class LayoutControlGroup : BaseLayoutItem, System.ComponentModel.ISupportInitialize
     {
         private const int Spacing = 2;
         private const int FramePadding = 6;
@@ -50,6 +50,67 @@ namespace DevExpress.XtraLayout
                 groupBordersVisible = value;
                 OnAppearanceChanged();
             }
+        }
+
+        /// <summary>The group's items; AddRange adds them in the order of their designer Location (top to bottom, left to right).</summary>
+        public LayoutGroupItemCollection Items => new LayoutGroupItemCollection(this, items);
+
+        public DevExpress.Utils.AppearanceObject AppearanceGroup { get; } = new DevExpress.Utils.AppearanceObject();
+
+        /// <summary>A collapsed group hides its items; a change is reported by the layout control's GroupExpandChanged.</summary>
+        public bool Expanded
+        {
+            get => expanded;
+            set
+            {
+                if (expanded == value)
+                {
+                    return;
+                }
+
+                expanded = value;
+                foreach (var item in items)
+                {
+                    item.Host.Visible = value && item.IsVisible;
+                }
+
+                Relayout();
+                for (var control = panel.Parent; control != null; control = control.Parent)
+                {
+                    if (control is LayoutControl layoutControl)
+                    {
+                        layoutControl.RaiseGroupExpandChanged(this);
+                        break;
+                    }
+                }
+            }
+        }
+
+        private bool expanded = true;
+
+        public bool ExpandButtonVisible { get; set; }
+
+        public bool ExpandOnDoubleClick { get; set; }
+
+        public DevExpress.Utils.DefaultBoolean EnableIndentsWithoutBorders { get; set; }
+
+        public DevExpress.Utils.GroupElementLocation HeaderButtonsLocation { get; set; }
+
+        public bool AllowBorderColorBlending { get; set; }
+
+        public bool AllowDrawBackground { get; set; } = true;
+
+        public DevExpress.Utils.GroupStyle GroupStyle { get; set; }
+
+        public OptionsItemText OptionsItemText { get; } = new OptionsItemText();
+
+        public void BeginInit()
+        {
+        }
+
+        public void EndInit()
+        {
+            Relayout();
         }
 
         public OptionsTableLayoutGroup OptionsTableLayoutGroup => optionsTableLayoutGroup ?? (optionsTableLayoutGroup = new OptionsTableLayoutGroup(this));
@@ -126,6 +187,41 @@ namespace DevExpress.XtraLayout
 
             Insert(item, baseItem, insertType);
             return item;
+        }
+
+        public LayoutControlItem AddItem(string text, Control control, BaseLayoutItem baseItem)
+        {
+            return AddItem(text, control, baseItem, InsertType.Bottom);
+        }
+
+        public LayoutControlItem AddItem(LayoutControlItem newItem)
+        {
+            Insert(newItem, null, InsertType.Bottom);
+            return newItem;
+        }
+
+        /// <summary>Adds an existing item next to <paramref name="baseItem"/>.</summary>
+        public LayoutControlItem AddItem(LayoutControlItem newItem, BaseLayoutItem baseItem, InsertType insertType)
+        {
+            Insert(newItem, baseItem, insertType);
+            return newItem;
+        }
+
+        public LayoutControlGroup AddGroup(BaseLayoutItem baseItem)
+        {
+            return AddGroup(string.Empty, baseItem, InsertType.Bottom);
+        }
+
+        public LayoutControlGroup AddGroup(string text, BaseLayoutItem baseItem)
+        {
+            return AddGroup(text, baseItem, InsertType.Bottom);
+        }
+
+        public LayoutControlGroup AddGroup(string text, BaseLayoutItem baseItem, InsertType insertType)
+        {
+            var group = new LayoutControlGroup { Text = text };
+            Insert(group, baseItem, insertType);
+            return group;
         }
 
         public LayoutControlGroup AddGroup()

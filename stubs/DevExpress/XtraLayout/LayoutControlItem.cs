@@ -65,6 +65,12 @@ namespace DevExpress.XtraLayout
             }
         }
 
+        public System.Drawing.ContentAlignment ControlAlignment { get; set; } = ContentAlignment.TopLeft;
+
+        public bool TrimClientAreaToControl { get; set; } = true;
+
+        public bool FillControlToClientArea { get; set; } = true;
+
         internal override Control Host => panel;
 
         internal override bool Stretches => control is TextBoxBase box && box.Multiline;

@@ -5,5 +5,7 @@ namespace DevExpress.XtraLayout
     public class OptionsFocus
     {
         public bool EnableAutoTabOrder { get; set; } = true;
+
+        public bool AllowFocusTabbedGroups { get; set; } = true;
     }
 }

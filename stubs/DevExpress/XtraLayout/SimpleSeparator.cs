@@ -4,9 +4,14 @@ using System.Windows.Forms;
 
 namespace DevExpress.XtraLayout
 {
-    public class SimpleSeparator : BaseLayoutItem
+    public class SimpleSeparator : LayoutControlItem
     {
         private readonly Label line = new Label { BorderStyle = BorderStyle.Fixed3D, Height = 2, AutoSize = false };
+
+        public SimpleSeparator()
+        {
+            TextVisible = false;
+        }
 
         internal override Control Host => line;
 

@@ -4,9 +4,19 @@ using System.Windows.Forms;
 
 namespace DevExpress.XtraLayout
 {
-    public class SplitterItem : BaseLayoutItem
+    public class SplitterItem : LayoutControlItem
     {
         private readonly Splitter splitter = new Splitter();
+
+        public SplitterItem()
+        {
+            TextVisible = false;
+        }
+
+        /// <summary>The splitter's place as the designer gave it; the stand-in groups stack their items.</summary>
+        public int Position { get; set; }
+
+        public SplitterItemFixedStyles FixedStyle { get; set; }
 
         internal override Control Host => splitter;
 

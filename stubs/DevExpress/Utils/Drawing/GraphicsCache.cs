@@ -17,5 +17,33 @@ namespace DevExpress.Utils.Drawing
         {
             Graphics.FillRectangle(brush, rectangle);
         }
+
+        public void FillRectangle(Color color, Rectangle rectangle)
+        {
+            using (var brush = new SolidBrush(color))
+            {
+                Graphics.FillRectangle(brush, rectangle);
+            }
+        }
+
+        public void DrawRectangle(Pen pen, Rectangle rectangle)
+        {
+            Graphics.DrawRectangle(pen, rectangle);
+        }
+
+        public void DrawLine(Pen pen, Point from, Point to)
+        {
+            Graphics.DrawLine(pen, from, to);
+        }
+
+        public void DrawString(string text, Font font, Brush brush, Rectangle bounds, StringFormat format)
+        {
+            Graphics.DrawString(text, font, brush, bounds, format);
+        }
+
+        public void DrawImage(Image image, Rectangle bounds)
+        {
+            Graphics.DrawImage(image, bounds);
+        }
     }
 }

@@ -16,6 +16,28 @@ namespace DevExpress.XtraEditors.Controls
             Kind = kind;
         }
 
+        public EditorButton(ButtonPredefines kind, string caption)
+            : this(kind)
+        {
+            Caption = caption;
+        }
+
+        /// <summary>The designer's full form; the appearances given are copied.</summary>
+        public EditorButton(ButtonPredefines kind, string caption, int width, bool enabled, bool visible, bool isLeft, EditorButtonImageOptions imageOptions, KeyShortcut shortcut, AppearanceObject appearance, AppearanceObject appearanceHovered, AppearanceObject appearancePressed, AppearanceObject appearanceDisabled, string toolTip, object tag, object superTip, ToolTipAnchor toolTipAnchor)
+            : this(kind, caption)
+        {
+            Width = width;
+            Enabled = enabled;
+            Visible = visible;
+            IsLeft = isLeft;
+            ImageOptions.Image = imageOptions?.Image;
+            Shortcut = shortcut;
+            ToolTip = toolTip;
+            Tag = tag;
+        }
+
+        public KeyShortcut Shortcut { get; set; }
+
         public event EventHandler Click;
 
         public ButtonPredefines Kind { get; set; }

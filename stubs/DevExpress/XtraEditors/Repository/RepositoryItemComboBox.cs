@@ -13,8 +13,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public bool ImmediatePopup { get; set; }
 
-        public bool AllowDropDownWhenReadOnly { get; set; }
-
         internal void RaiseBeforePopup(object sender)
         {
             BeforePopup?.Invoke(sender, EventArgs.Empty);

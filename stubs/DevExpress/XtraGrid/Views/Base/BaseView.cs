@@ -17,7 +17,7 @@ namespace DevExpress.XtraGrid.Views.Base
         public event EventHandler DoubleClick;
         public event KeyEventHandler KeyDown;
 
-        public GridControl GridControl { get; internal set; }
+        public GridControl GridControl { get; set; }
 
         public string Name { get; set; }
 

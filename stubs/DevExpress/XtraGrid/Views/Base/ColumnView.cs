@@ -72,7 +72,7 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public GridFormatRuleCollection FormatRules { get; } = new GridFormatRuleCollection();
 
-        public GridColumnSortInfoCollection SortInfo => new GridColumnSortInfoCollection(SortedColumns);
+        public GridColumnSortInfoCollection SortInfo => new GridColumnSortInfoCollection(this);
 
         /// <summary>The columns the rows are sorted by, in sort order.</summary>
         public IList<GridColumn> SortedColumns => Columns.Where(c => c.SortOrder != ColumnSortOrder.None).OrderBy(c => c.SortIndex).ToList();

@@ -22,6 +22,9 @@ namespace DevExpress.XtraGrid.Views.Base
         public string DisplayText { get; set; }
 
         public int ListSourceRowIndex { get; }
+
+        /// <summary>False: the stand-in views show no group rows.</summary>
+        public bool IsForGroupRow => false;
     }
 
     public delegate void CustomColumnDisplayTextEventHandler(object sender, CustomColumnDisplayTextEventArgs e);

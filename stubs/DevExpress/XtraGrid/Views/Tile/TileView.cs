@@ -30,8 +30,8 @@ namespace DevExpress.XtraGrid.Views.Tile
         public event TileViewItemCustomizeEventHandler ItemCustomize;
         public event GroupFooterButtonClickEventHandler GroupFooterButtonClick;
         public event GroupHeaderContextButtonClickEventHandler GroupHeaderContextButtonClick;
-        public event BeforeItemDragEventHandler BeforeItemDrag;
-        public event ItemDropEventHandler ItemDrop;
+        public event TileViewBeforeItemDragEventHandler BeforeItemDrag;
+        public event TileViewItemDropEventHandler ItemDrop;
 
         public TileViewOptionsTiles OptionsTiles { get; } = new TileViewOptionsTiles();
 

@@ -42,11 +42,23 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public bool ShowGroupText { get; set; } = true;
 
+        public Padding GroupTextPadding { get; set; }
+
+        public DevExpress.XtraEditors.TileItemBorderVisibility ItemBorderVisibility { get; set; }
+
+        public bool StretchItems { get; set; }
+
         public bool VerticalContentAlignment { get; set; }
     }
 
     public class TileViewOptionsKanban
     {
+        public KanbanGroupFooterButton GroupFooterButton { get; } = new KanbanGroupFooterButton();
+
+        public ContextItemCollection GroupHeaderContextButtons { get; } = new ContextItemCollection();
+
+        public ContextItemCollectionOptions GroupHeaderContextButtonOptions { get; } = new ContextItemCollectionOptions();
+
         public List<KanbanGroup> Groups { get; } = new List<KanbanGroup>();
 
         public DefaultBoolean ShowGroupBackground { get; set; }
@@ -61,8 +73,17 @@ namespace DevExpress.XtraGrid.Views.Tile
         public DefaultBoolean AllowDrop { get; set; }
     }
 
+    public enum BackgroundColorMode
+    {
+        Default,
+        UseItemBackColor,
+        UseGroupBackColor,
+    }
+
     public class TileViewOptionsView
     {
+        public BackgroundColorMode BackgroundColorMode { get; set; }
+
         public bool ShowViewCaption { get; set; }
     }
 
@@ -87,12 +108,16 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public AppearanceObject GroupText { get; } = new AppearanceObject();
 
+        public AppearanceObject Group { get; } = new AppearanceObject();
+
         public AppearanceObject EmptySpace { get; } = new AppearanceObject();
     }
 
     /// <summary>A group (column) of a Kanban board: the group column's value that puts a tile into it, and its footer button.</summary>
     public class KanbanGroup
     {
+        public string Name { get; set; }
+
         public string Caption { get; set; }
 
         public object GroupValue { get; set; }
@@ -118,17 +143,55 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public string Text { get; set; }
 
-        public Image Image { get; set; }
-
-        public string RowIndexText { get; set; }
+        public Image Image
+        {
+            get => ImageOptions.Image;
+            set => ImageOptions.Image = value;
+        }
 
         public int RowIndex { get; set; }
 
         public int ColumnIndex { get; set; }
 
-        public AppearanceObject Appearance { get; } = new AppearanceObject();
+        public int Width { get; set; }
+
+        public int Height { get; set; }
+
+        public bool StretchHorizontal { get; set; }
+
+        public bool ImageVisible { get; set; } = true;
 
         public bool Visible { get; set; } = true;
+
+        public DevExpress.XtraEditors.TileItemContentAlignment TextAlignment { get; set; }
+
+        public AnchorAlignment AnchorAlignment { get; set; }
+
+        public TileItemElementAppearances Appearance { get; } = new TileItemElementAppearances();
+
+        public TileItemElementImageOptions ImageOptions { get; } = new TileItemElementImageOptions();
+    }
+
+    public class TileItemElementAppearances
+    {
+        public AppearanceObject Normal { get; } = new AppearanceObject();
+
+        public AppearanceObject Hovered { get; } = new AppearanceObject();
+
+        public AppearanceObject Selected { get; } = new AppearanceObject();
+
+        public AppearanceObject Pressed { get; } = new AppearanceObject();
+    }
+
+    public class TileItemElementImageOptions
+    {
+        public Image Image { get; set; }
+
+        public DevExpress.XtraEditors.TileItemContentAlignment ImageAlignment { get; set; }
+
+        public DevExpress.XtraEditors.TileItemImageScaleMode ImageScaleMode { get; set; }
+
+        public Size ImageSize { get; set; }
     }
 
     public class TileViewItemElementCollection : Collection<TileViewItemElement>
@@ -190,10 +253,13 @@ namespace DevExpress.XtraGrid.Views.Tile
 
     public class GroupHeaderContextButtonClickEventArgs : EventArgs
     {
-        public GroupHeaderContextButtonClickEventArgs(object groupValue)
+        public GroupHeaderContextButtonClickEventArgs(ContextItem item, object groupValue)
         {
+            Item = item;
             GroupValue = groupValue;
         }
+
+        public ContextItem Item { get; }
 
         public object GroupValue { get; }
     }
@@ -212,7 +278,7 @@ namespace DevExpress.XtraGrid.Views.Tile
         public bool Cancel { get; set; }
     }
 
-    public delegate void BeforeItemDragEventHandler(object sender, BeforeItemDragEventArgs e);
+    public delegate void TileViewBeforeItemDragEventHandler(object sender, BeforeItemDragEventArgs e);
 
     public class ItemDropEventArgs : EventArgs
     {
@@ -227,5 +293,5 @@ namespace DevExpress.XtraGrid.Views.Tile
         public object GroupColumnValue { get; }
     }
 
-    public delegate void ItemDropEventHandler(object sender, ItemDropEventArgs e);
+    public delegate void TileViewItemDropEventHandler(object sender, ItemDropEventArgs e);
 }
