@@ -8,5 +8,6 @@ namespace DevExpress.LookAndFeel
         Style3D = 2,
         Office2003 = 3,
         Skin = 4,
+        WindowsXP = 5,
     }
 }

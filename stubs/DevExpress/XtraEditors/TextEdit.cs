@@ -23,6 +23,8 @@ namespace DevExpress.XtraEditors
 
         public RepositoryItemTextEdit Properties { get; }
 
+        public object StyleController { get; set; }
+
         protected override void OnTextChanged(EventArgs e)
         {
             base.OnTextChanged(e);

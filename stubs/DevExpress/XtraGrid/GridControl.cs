@@ -7,6 +7,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
 using DevExpress.XtraEditors.Repository;
+using DevExpress.XtraGrid.Scrolling;
 using DevExpress.XtraGrid.Views.Base;
 using DevExpress.XtraGrid.Views.Grid;
 using DevExpress.XtraGrid.Views.Layout;
@@ -17,6 +18,9 @@ namespace DevExpress.XtraGrid
 {
     public class GridControl : DataGridView
     {
+        private readonly HCrkScrollBar horizontalBar = new HCrkScrollBar { Visible = false };
+        private readonly VCrkScrollBar verticalBar = new VCrkScrollBar { Visible = false };
+        private bool syncingBars;
         private BaseView mainView;
         private object dataSource;
         private int updateCount;
@@ -34,6 +38,11 @@ namespace DevExpress.XtraGrid
             BackgroundColor = SystemColors.Window;
             BorderStyle = BorderStyle.None;
             RepositoryItems = new RepositoryItemCollection();
+            ScrollBars = ScrollBars.None;
+            Controls.Add(verticalBar);
+            Controls.Add(horizontalBar);
+            verticalBar.ValueChanged += (s, e) => ScrollToBars();
+            horizontalBar.ValueChanged += (s, e) => ScrollToBars();
         }
 
         /// <summary>The view the control shows; a view set here is also added to ViewCollection.</summary>
@@ -110,6 +119,67 @@ namespace DevExpress.XtraGrid
             }
         }
 
+        /// <summary>Sets the scroll bars to the rows' height and the columns' width (in pixels).</summary>
+        internal void UpdateScrollBars()
+        {
+            syncingBars = true;
+            try
+            {
+                var rowsHeight = RowCount * RowTemplate.Height;
+                var viewHeight = Math.Max(1, ClientSize.Height - ColumnHeadersHeight - (horizontalBar.Visible ? horizontalBar.Height : 0));
+                verticalBar.Visible = rowsHeight > viewHeight;
+                verticalBar.Maximum = Math.Max(0, rowsHeight);
+                verticalBar.LargeChange = viewHeight + 1;
+                verticalBar.SmallChange = RowTemplate.Height;
+                var columnsWidth = Columns.GetColumnsWidth(DataGridViewElementStates.Visible);
+                var viewWidth = Math.Max(1, ClientSize.Width - (verticalBar.Visible ? verticalBar.Width : 0));
+                horizontalBar.Visible = columnsWidth > viewWidth;
+                horizontalBar.Maximum = Math.Max(0, columnsWidth);
+                horizontalBar.LargeChange = viewWidth + 1;
+            }
+            finally
+            {
+                syncingBars = false;
+            }
+        }
+
+        protected override void OnResize(EventArgs e)
+        {
+            base.OnResize(e);
+            UpdateScrollBars();
+        }
+
+        protected override void OnRowsAdded(DataGridViewRowsAddedEventArgs e)
+        {
+            base.OnRowsAdded(e);
+            UpdateScrollBars();
+        }
+
+        protected override void OnMouseWheel(MouseEventArgs e)
+        {
+            if (verticalBar.Visible)
+            {
+                verticalBar.Value -= Math.Sign(e.Delta) * 3 * RowTemplate.Height;
+            }
+        }
+
+        private void ScrollToBars()
+        {
+            if (syncingBars || RowCount == 0)
+            {
+                return;
+            }
+
+            var row = Math.Min(RowCount - 1, verticalBar.Value / Math.Max(1, RowTemplate.Height));
+            if (row >= 0 && FirstDisplayedScrollingRowIndex != row)
+            {
+                FirstDisplayedScrollingRowIndex = row;
+                (mainView as ColumnView)?.OnTopRowChanged();
+            }
+
+            HorizontalScrollingOffset = horizontalBar.Value;
+        }
+
         protected override void OnCellValueNeeded(DataGridViewCellValueEventArgs e)
         {
             base.OnCellValueNeeded(e);
@@ -125,6 +195,16 @@ namespace DevExpress.XtraGrid
             if (!e.Handled && mainView is ColumnView view && e.RowIndex >= 0 && e.ColumnIndex >= 0)
             {
                 view.OnCellPainting(e);
+                if (!e.Handled && Columns[e.ColumnIndex].Tag is Columns.GridColumn column && column.ColumnEdit is RepositoryItemPictureEdit
+                    && view.GetRowCellValue(e.RowIndex, column) is Image image)
+                {
+                    e.PaintBackground(e.ClipBounds, true);
+                    var bounds = e.CellBounds;
+                    var scale = Math.Min(1f, Math.Min((float)bounds.Width / image.Width, (float)bounds.Height / image.Height));
+                    var size = new Size((int)(image.Width * scale), (int)(image.Height * scale));
+                    e.Graphics.DrawImage(image, new Rectangle(bounds.X + (bounds.Width - size.Width) / 2, bounds.Y + (bounds.Height - size.Height) / 2, size.Width, size.Height));
+                    e.Handled = true;
+                }
             }
         }
 

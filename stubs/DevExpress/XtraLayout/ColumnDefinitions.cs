@@ -6,5 +6,12 @@ namespace DevExpress.XtraLayout
 {
     public class ColumnDefinitions : Collection<ColumnDefinition>
     {
+        public void AddRange(ColumnDefinition[] definitions)
+        {
+            foreach (var definition in definitions)
+            {
+                Add(definition);
+            }
+        }
     }
 }

@@ -6,5 +6,12 @@ namespace DevExpress.XtraLayout
 {
     public class RowDefinitions : Collection<RowDefinition>
     {
+        public void AddRange(RowDefinition[] definitions)
+        {
+            foreach (var definition in definitions)
+            {
+                Add(definition);
+            }
+        }
     }
 }

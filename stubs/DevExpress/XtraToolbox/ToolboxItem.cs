@@ -1,7 +1,13 @@
-// Stand-in for DevExpress.XtraToolbox.ToolboxItem (no registry serves DevExpress): the type the parts name; its members follow their callers.
+// Stand-in for DevExpress.XtraToolbox.ToolboxItem (no registry serves DevExpress): an entry of a
+// toolbox: its caption and whether a separator goes before it.
 namespace DevExpress.XtraToolbox
 {
     public class ToolboxItem
     {
+        public string Name { get; set; }
+
+        public string Caption { get; set; }
+
+        public bool BeginGroup { get; set; }
     }
 }

@@ -33,7 +33,13 @@ namespace DevExpress.Utils.Menu
 
         public bool BeginGroup { get; set; }
 
-        public Image Image { get; set; }
+        public Image Image
+        {
+            get => ImageOptions.Image;
+            set => ImageOptions.Image = value;
+        }
+
+        public DXMenuItemImageOptions ImageOptions { get; } = new DXMenuItemImageOptions();
 
         public bool Visible { get; set; } = true;
 

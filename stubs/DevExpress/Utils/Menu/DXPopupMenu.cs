@@ -4,13 +4,28 @@ using System.Windows.Forms;
 
 namespace DevExpress.Utils.Menu
 {
-    public class DXPopupMenu : DXSubMenuItem
+    public class DXPopupMenu : DXSubMenuItem, System.IDisposable
     {
+        private ContextMenuStrip shown;
+
+        /// <summary>The WinForms menu that shows the items (the last one made is closed by HidePopup).</summary>
         public ContextMenuStrip ToContextMenuStrip()
         {
             var strip = new ContextMenuStrip();
             AddItems(strip.Items, Items);
+            shown = strip;
             return strip;
+        }
+
+        public void HidePopup()
+        {
+            shown?.Close();
+        }
+
+        public void Dispose()
+        {
+            shown?.Dispose();
+            shown = null;
         }
 
         private static void AddItems(ToolStripItemCollection target, DXMenuItemCollection items)

@@ -6,5 +6,12 @@ namespace DevExpress.XtraEditors.Repository
 {
     public class RepositoryItemCollection : Collection<RepositoryItem>
     {
+        public void AddRange(RepositoryItem[] items)
+        {
+            foreach (var item in items)
+            {
+                Add(item);
+            }
+        }
     }
 }

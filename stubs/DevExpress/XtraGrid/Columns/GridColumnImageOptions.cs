@@ -7,5 +7,7 @@ namespace DevExpress.XtraGrid.Columns
     public class GridColumnImageOptions
     {
         public Image Image { get; set; }
+
+        public StringAlignment Alignment { get; set; }
     }
 }

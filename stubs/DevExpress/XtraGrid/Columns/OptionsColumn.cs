@@ -21,5 +21,13 @@ namespace DevExpress.XtraGrid.Columns
         public bool ShowCaption { get; set; } = true;
 
         public bool FixedWidth { get; set; }
+
+        public DefaultBoolean AllowGroup { get; set; } = DefaultBoolean.Default;
+
+        public DefaultBoolean ImmediateUpdateRowPosition { get; set; } = DefaultBoolean.Default;
+
+        public bool AllowIncrementalSearch { get; set; } = true;
+
+        public bool ShowInCustomizationForm { get; set; } = true;
     }
 }

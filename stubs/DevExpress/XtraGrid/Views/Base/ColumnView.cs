@@ -696,6 +696,7 @@ namespace DevExpress.XtraGrid.Views.Base
                 syncing = false;
             }
 
+            grid.UpdateScrollBars();
             var previous = focusedRowHandle;
             focusedRowHandle = InvalidRowHandle;
             var handleOfFocused = focused == null ? InvalidRowHandle : FindRow(focused);

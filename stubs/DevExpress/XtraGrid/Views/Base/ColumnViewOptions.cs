@@ -11,6 +11,20 @@ namespace DevExpress.XtraGrid.Views.Base
         public bool ReadOnly { get; set; }
 
         public bool AllowIncrementalSearch { get; set; }
+
+        public DefaultBoolean AllowAddRows { get; set; } = DefaultBoolean.Default;
+
+        public DefaultBoolean AllowDeleteRows { get; set; } = DefaultBoolean.Default;
+
+        public bool AutoPopulateColumns { get; set; } = true;
+
+        public bool AutoSelectAllInEditor { get; set; } = true;
+
+        public DefaultBoolean AlignGroupSummaryInGroupRow { get; set; } = DefaultBoolean.Default;
+
+        public DefaultBoolean AllowPartialGroups { get; set; } = DefaultBoolean.Default;
+
+        public ScrollVisibility ScrollVisibility { get; set; }
     }
 
     public class ColumnViewOptionsSelection
@@ -22,6 +36,12 @@ namespace DevExpress.XtraGrid.Views.Base
         public bool EnableAppearanceFocusedCell { get; set; } = true;
 
         public bool EnableAppearanceHideSelection { get; set; } = true;
+
+        public DefaultBoolean EnableAppearanceHotTrackedRow { get; set; } = DefaultBoolean.Default;
+
+        public DevExpress.XtraGrid.Views.Grid.GridMultiSelectMode MultiSelectMode { get; set; }
+
+        public int CheckBoxSelectorColumnWidth { get; set; }
     }
 
     public class ColumnViewOptionsFind

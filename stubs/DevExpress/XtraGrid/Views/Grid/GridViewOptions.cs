@@ -14,9 +14,9 @@ namespace DevExpress.XtraGrid.Views.Grid
 
         public bool ShowColumnHeaders { get; set; } = true;
 
-        public bool ShowHorizontalLines { get; set; } = true;
+        public DevExpress.Utils.DefaultBoolean ShowHorizontalLines { get; set; } = DevExpress.Utils.DefaultBoolean.Default;
 
-        public bool ShowVerticalLines { get; set; } = true;
+        public DevExpress.Utils.DefaultBoolean ShowVerticalLines { get; set; } = DevExpress.Utils.DefaultBoolean.Default;
 
         public bool ColumnAutoWidth { get; set; } = true;
 
@@ -25,6 +25,10 @@ namespace DevExpress.XtraGrid.Views.Grid
         public bool EnableAppearanceOddRow { get; set; }
 
         public bool RowAutoHeight { get; set; }
+
+        public bool ShowBands { get; set; } = true;
+
+        public GroupFooterShowMode GroupFooterShowMode { get; set; } = GroupFooterShowMode.VisibleIfExpanded;
     }
 
     public class GridOptionsCustomization
@@ -40,6 +44,8 @@ namespace DevExpress.XtraGrid.Views.Grid
         public bool AllowColumnResizing { get; set; } = true;
 
         public bool AllowQuickHideColumns { get; set; } = true;
+
+        public DevExpress.Utils.DefaultBoolean AllowMergedGrouping { get; set; } = DevExpress.Utils.DefaultBoolean.Default;
     }
 
     public class GridOptionsMenu
