@@ -170,12 +170,9 @@ namespace DevExpress.XtraNavBar
             }
 
             var link = (NavBarItemLink)links.Items[e.Index];
-            var args = new NavLinkInfoArgs(link, e.Graphics, e.Bounds)
-            {
-                State = (e.State & DrawItemState.Selected) != 0 ? ObjectState.Pressed : ObjectState.Normal,
-            };
+            var args = new NavLinkInfoArgs(link, e.Graphics, e.Bounds);
             CustomDrawLink?.Invoke(this, new CustomDrawNavBarElementEventArgs(args));
-            var selected = args.State == ObjectState.Selected || args.State == ObjectState.Pressed;
+            var selected = (e.State & DrawItemState.Selected) != 0;
             e.Graphics.FillRectangle(selected ? SystemBrushes.Highlight : SystemBrushes.Window, e.Bounds);
             var x = e.Bounds.X + 4;
             var image = link.Item.ImageOptions.SmallImage;

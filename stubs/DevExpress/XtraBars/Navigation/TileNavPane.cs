@@ -360,10 +360,11 @@ namespace DevExpress.XtraBars.Navigation
     {
     }
 
-    /// <summary>The tile an element shows in a drop-down: its text and image elements.</summary>
+    /// <summary>The tile an element shows in a drop-down: its text and image elements (kept for the
+    /// caller; the drop-down shows the element's caption and image).</summary>
     public class TileNavTile
     {
-        public List<DevExpress.XtraEditors.TileItemElement> Elements { get; } = new List<DevExpress.XtraEditors.TileItemElement>();
+        public List<object> Elements { get; } = new List<object>();
 
         public TileNavTileDropDownOptions DropDownOptions { get; } = new TileNavTileDropDownOptions();
     }
