@@ -8,18 +8,14 @@ using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
-using DevExpress.Charts.Native;
 using DevExpress.XtraBars;
 using DevExpress.XtraBars.Alerter;
 using DevExpress.XtraBars.Docking;
 using DevExpress.XtraBars.Ribbon;
 using DevExpress.XtraEditors;
-using DevExpress.XtraEditors.Container;
 using DevExpress.XtraEditors.Controls;
-using DevExpress.XtraEditors.Popup;
 using DevExpress.XtraEditors.Repository;
 using DevExpress.XtraGrid.Columns;
-using DevExpress.XtraGrid.Registrator;
 using DevExpress.XtraNavBar;
 using DevExpress.XtraRichEdit;
 using DevExpress.XtraTreeList.Nodes;
@@ -94,7 +90,7 @@ namespace Nortavex.Controls
         /// </summary>
         private static void InitStyles()
         {
-            string css = Portal.CurrentInstance.RegistryEntry("76f551b9-08a1-4ff2-abf2-38a861b6b6a3");
+            string css = Portal.CurrentInstance.get_RegistryEntry("76f551b9-08a1-4ff2-abf2-38a861b6b6a3");
 
             // DefaultCssHash starts at 0, so the first call normally triggers parsing.
             if (css.GetHashCode() != DefaultCssHash)

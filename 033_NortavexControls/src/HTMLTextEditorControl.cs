@@ -371,52 +371,52 @@ namespace Nortavex.Controls {
 						m_FontPropertyButtons = ButtonsState;
 						m_HyperlinkButtons = hyperlinkState;
 
-						MenuItem[] ChildrenList = ToolBar.Cell[0].GetChildren();
-						int pos = ToolBar.Cell[0].FindPosition("bold");
+						MenuItem[] ChildrenList = ToolBar.get_Cell(0).GetChildren();
+						int pos = ToolBar.get_Cell(0).FindPosition("bold");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Checked = ((int)ButtonsState & (int)FontPropertyButtons.Bold) > 0;
 						}
-						pos = ToolBar.Cell[0].FindPosition("italic");
+						pos = ToolBar.get_Cell(0).FindPosition("italic");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Checked = ((int)ButtonsState & (int)FontPropertyButtons.Italic) > 0;
 						}
-						pos = ToolBar.Cell[0].FindPosition("underline");
+						pos = ToolBar.get_Cell(0).FindPosition("underline");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Checked = ((int)ButtonsState & (int)FontPropertyButtons.Underline) > 0;
 						}
 
 						// Config enabling
-						pos = ToolBar.Cell[0].FindPosition("cut");
+						pos = ToolBar.get_Cell(0).FindPosition("cut");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Enabled = ((int)clipboardState & (int)CopyPasteButtons.Cut) > 0;
 						}
-						pos = ToolBar.Cell[0].FindPosition("copy");
+						pos = ToolBar.get_Cell(0).FindPosition("copy");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Enabled = ((int)clipboardState & (int)CopyPasteButtons.Copy) > 0;
 						}
-						pos = ToolBar.Cell[0].FindPosition("paste");
+						pos = ToolBar.get_Cell(0).FindPosition("paste");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Enabled = ((int)clipboardState & (int)CopyPasteButtons.Paste) > 0;
 						}
 
 						// Hyperlinks
-						pos = ToolBar.Cell[0].FindPosition("insertHyperlink");
+						pos = ToolBar.get_Cell(0).FindPosition("insertHyperlink");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Enabled = ((int)hyperlinkState & (int)HyperlinkButtons.Insert) > 0;
 						}
-						pos = ToolBar.Cell[0].FindPosition("editHyperlink");
+						pos = ToolBar.get_Cell(0).FindPosition("editHyperlink");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Enabled = ((int)hyperlinkState & (int)HyperlinkButtons.EditDelete) > 0;
 						}
-						pos = ToolBar.Cell[0].FindPosition("deleteHyperlink");
+						pos = ToolBar.get_Cell(0).FindPosition("deleteHyperlink");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Enabled = ((int)hyperlinkState & (int)HyperlinkButtons.EditDelete) > 0;
@@ -463,13 +463,13 @@ namespace Nortavex.Controls {
 						m_UndoCommandButtons = buttonsState;
 
 						// update toolbar buttons state
-						MenuItem[] ChildrenList = ToolBar.Cell[0].GetChildren();
-						int pos = ToolBar.Cell[0].FindPosition("undo");
+						MenuItem[] ChildrenList = ToolBar.get_Cell(0).GetChildren();
+						int pos = ToolBar.get_Cell(0).FindPosition("undo");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Enabled = (buttonsState & UndoCommandButtons.Undo) > 0;
 						}
-						pos = ToolBar.Cell[0].FindPosition("redo");
+						pos = ToolBar.get_Cell(0).FindPosition("redo");
 						if (pos >= 0 && pos < ChildrenList.Length)
 						{
 							ChildrenList[pos].Enabled = (buttonsState & UndoCommandButtons.Redo) > 0;
@@ -1170,71 +1170,71 @@ namespace Nortavex.Controls {
 			// Stays -1 in this class, so this runs only if a format cell index has been set.
 			if (m_formatCell >= 0)
 			{
-				tb.Cell[m_formatCell].Clear();
-				tb.Cell[m_formatCell].Visible = false;
+				tb.get_Cell(m_formatCell).Clear();
+				tb.get_Cell(m_formatCell).Visible = false;
 			}
 
 			if (m_ControlMode == HTMLTextEditorControl.ControlMode.SourceEditor)
 			{
-				tb.Add(MenuItem["ExitEditHtml"], false);
+				tb.Add(MenuItem.get_Item("ExitEditHtml"), false);
 				tb.AddSeparator();
 				if (m_CurrentView == HTMLTextEditorControl.CurrentView.Viewer)
 				{
-					tb.Add(MenuItem["Source"], false);
+					tb.Add(MenuItem.get_Item("Source"), false);
 				}
 				else
 				{
-					tb.Add(MenuItem["View"], false);
+					tb.Add(MenuItem.get_Item("View"), false);
 				}
 			}
 			else if (m_ControlMode == HTMLTextEditorControl.ControlMode.Editor)
 			{
-				tb.Add(MenuItem["font"], false);
-				tb.Add(MenuItem["fontColor"], false);
-				tb.Add(MenuItem["fontBackColor"], false);
-				tb.Add(MenuItem["bold"], false);
-				tb.Add(MenuItem["italic"], false);
-				tb.Add(MenuItem["underline"], false);
+				tb.Add(MenuItem.get_Item("font"), false);
+				tb.Add(MenuItem.get_Item("fontColor"), false);
+				tb.Add(MenuItem.get_Item("fontBackColor"), false);
+				tb.Add(MenuItem.get_Item("bold"), false);
+				tb.Add(MenuItem.get_Item("italic"), false);
+				tb.Add(MenuItem.get_Item("underline"), false);
                 tb.AddSeparator();
 				// The alignment submenu exists only after the editor context menu was built; its
 				// children are laid out on the toolbar as separate buttons.
-				if (MenuItem["aligment"] != null)
+				if (MenuItem.get_Item("aligment") != null)
 				{
-					foreach (OblaTec.BW2Browser.Tools.MenuItem child in MenuItem["aligment"].GetChildren())
+					foreach (OblaTec.BW2Browser.Tools.MenuItem child in MenuItem.get_Item("aligment").GetChildren())
 					{
 						tb.Add(child, false);
 					}
 				}
-				tb.Add(MenuItem["incIndent"], false);
-				tb.Add(MenuItem["decIndent"], false);
-				tb.Add(MenuItem["paragraph"], false);
+				tb.Add(MenuItem.get_Item("incIndent"), false);
+				tb.Add(MenuItem.get_Item("decIndent"), false);
+				tb.Add(MenuItem.get_Item("paragraph"), false);
                 tb.AddSeparator();
-				tb.Add(MenuItem["bullets"], false);
-				tb.Add(MenuItem["numbering"], false);
+				tb.Add(MenuItem.get_Item("bullets"), false);
+				tb.Add(MenuItem.get_Item("numbering"), false);
                 tb.AddSeparator();
-                tb.Add(MenuItem["insertImage"], false);
+                tb.Add(MenuItem.get_Item("insertImage"), false);
                 tb.AddSeparator();
-                tb.Add(MenuItem["insertTextBlock"], false);
+                tb.Add(MenuItem.get_Item("insertTextBlock"), false);
 				if (HyperlinksActive == true)
 				{
                     tb.AddSeparator();
-                    tb.Add(MenuItem["insertHyperlink"], false);
-                    tb.Add(MenuItem["editHyperlink"], false);
-                    tb.Add(MenuItem["deleteHyperlink"], false);
+                    tb.Add(MenuItem.get_Item("insertHyperlink"), false);
+                    tb.Add(MenuItem.get_Item("editHyperlink"), false);
+                    tb.Add(MenuItem.get_Item("deleteHyperlink"), false);
                     tb.AddSeparator();
-                    tb.Add(MenuItem["addAnchor"], false);
-                    tb.Add(MenuItem["deleteAnchor"], false);
+                    tb.Add(MenuItem.get_Item("addAnchor"), false);
+                    tb.Add(MenuItem.get_Item("deleteAnchor"), false);
 				}
                 tb.AddSeparator();
-				tb.Add(MenuItem["undo"], false);
-				tb.Add(MenuItem["redo"], false);
+				tb.Add(MenuItem.get_Item("undo"), false);
+				tb.Add(MenuItem.get_Item("redo"), false);
                 tb.AddSeparator();
-				tb.Add(MenuItem["cut"], false);
-				tb.Add(MenuItem["copy"], false);
-				tb.Add(MenuItem["paste"], false);
+				tb.Add(MenuItem.get_Item("cut"), false);
+				tb.Add(MenuItem.get_Item("copy"), false);
+				tb.Add(MenuItem.get_Item("paste"), false);
                 tb.AddSeparator();
 
-				tb.Add(MenuItem["editHTML"], false);
+				tb.Add(MenuItem.get_Item("editHTML"), false);
                 
 			}
 		}

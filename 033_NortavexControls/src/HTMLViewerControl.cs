@@ -399,14 +399,14 @@ namespace Nortavex.Controls
         protected override void OnConfigureToolBar(ToolBar tb)
         {
             /// we need to adjust the behaviour for already existing button in the toolbar
-            if (tb.Exists(MenuItem.Item("Clipboard_Copy")) == true)
+            if (tb.get_Exists(MenuItem.get_Item("Clipboard_Copy").Key) == true)
             {
                 // An existing copy button is removed first, so the add below never produces a
                 // duplicate and always places it at index 0.
-                tb.Remove(MenuItem.Item("Clipboard_Copy"));
+                tb.Remove(MenuItem.get_Item("Clipboard_Copy"));
             }
 
-            tb.Add(MenuItem.Item("Clipboard_Copy"), false, 0);
+            tb.Add(MenuItem.get_Item("Clipboard_Copy"), false, 0);
         }
         /// <summary>
         /// occurs once as the menu item was really clicked

@@ -170,8 +170,8 @@ namespace Nortavex.Controls
 				TextEditor.Properties.WordWrap = true;
 				TextEditor.Properties.ScrollBars = System.Windows.Forms.ScrollBars.Vertical;
 				TextEditor.Properties.ContextMenu = null;
-				TextEditor.Properties.Appearance.BackColor = Skin.ControlSkin.get_SpecialControlColor(OblaTec.BW2Browser.Skin.ControlState.Normal, Container.Backcolor);
-				TextEditor.Properties.AppearanceReadOnly.BackColor = Skin.ControlSkin.get_SpecialControlColor(OblaTec.BW2Browser.Skin.ControlState.ReadOnly, Container.Backcolor);
+				TextEditor.Properties.Appearance.BackColor = Skin.ControlSkin[OblaTec.BW2Browser.Skin.ControlState.Normal, Container.Backcolor];
+				TextEditor.Properties.AppearanceReadOnly.BackColor = Skin.ControlSkin[OblaTec.BW2Browser.Skin.ControlState.ROnly, Container.Backcolor];
 				TextEditor.LookAndFeel.SetFlatStyle();
 
 				ContextMenu m_ContextMenu = new ContextMenu();

@@ -69,7 +69,7 @@ namespace Nortavex.Controls
             }
         }
 
-        public RTFTextEditorControl(ControlContainer c) : base(fromContainer: c)
+        public RTFTextEditorControl(ControlContainer c) : base(c)
         {
             EditItemGUID = "ee303b8c-44cc-48a3-9267-dfdc5ed041c0";
             SpellCheckerActive = true;
@@ -177,19 +177,19 @@ namespace Nortavex.Controls
             // built.
             try
             {
-                _ = m_CommandManager.CreateCommand(command: new UndoCommand(control: TextEditor), commandName: "undo", caption: GetTranslation(name: "undo"), statusText: "", pictureID: "undo", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new RedoCommand(control: TextEditor), commandName: "redo", caption: GetTranslation(name: "redo"), statusText: "", pictureID: "redo", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorCutSelectionCommand(control: TextEditor), commandName: "cut", caption: GetTranslation(name: "cut"), statusText: "", pictureID: "cut", shortcutKey: Keys.None, shortcutKey2: Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new UndoCommand(control: TextEditor), "undo", caption: GetTranslation("undo"), "", pictureID: "undo", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new RedoCommand(control: TextEditor), "redo", caption: GetTranslation("redo"), "", pictureID: "redo", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorCutSelectionCommand(control: TextEditor), "cut", caption: GetTranslation("cut"), "", pictureID: "cut", shortcutKey: Keys.None, Keys.None);
                 // Only copy has a shortcut here, Control plus C. Cut and paste use the editor's
                 // own key handling.
-                _ = m_CommandManager.CreateCommand(command: new TextEditorCopySelectionCommand(control: TextEditor), commandName: "copy", caption: GetTranslation(name: "copy"), statusText: "", pictureID: "copy", shortcutKey: Keys.Control, shortcutKey2: Keys.C);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorPasteSelectionCommand(control: TextEditor), commandName: "paste", caption: GetTranslation(name: "paste"), statusText: "", pictureID: "paste", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorInsertImageCommand(control: TextEditor), commandName: "fromFile", caption: GetTranslation(name: "fromFile"), statusText: "", pictureID: "picture", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorInsertImageFromDocMngCommand(control: TextEditor, form: this), commandName: "fromDocMng", caption: GetTranslation(name: "fromDocMng"), statusText: "", pictureID: "picture", shortcutKey: Keys.None, shortcutKey2: Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorCopySelectionCommand(control: TextEditor), "copy", caption: GetTranslation("copy"), "", pictureID: "copy", shortcutKey: Keys.Control, Keys.C);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorPasteSelectionCommand(control: TextEditor), "paste", caption: GetTranslation("paste"), "", pictureID: "paste", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorInsertImageCommand(control: TextEditor), "fromFile", caption: GetTranslation("fromFile"), "", pictureID: "picture", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorInsertImageFromDocMngCommand(control: TextEditor, this), "fromDocMng", caption: GetTranslation("fromDocMng"), "", pictureID: "picture", shortcutKey: Keys.None, Keys.None);
                 // The text block command is added as a ready-made object. Its validComboPrimaryKey
                 // is -1, and F4 opens it.
-                m_CommandManager.AddCommand(command: new TextEditorInsertTextBlockCommand(form: this, commandName: "insertTextBlock", caption: GetTranslation(name: "insertTextBlock"), statusText: "", pictureID: "autotext", shortcutKey: Keys.F4, shortcutKey2: Keys.None, validComboPrimaryKey: -1));
-                _ = m_CommandManager.CreateCommand(command: new PrintCommand(control: TextEditor), commandName: "print", caption: GetTranslation(name: "print"), statusText: "", pictureID: "printall", shortcutKey: Keys.None, shortcutKey2: Keys.None);
+                m_CommandManager.AddCommand(command: new TextEditorInsertTextBlockCommand(this, "insertTextBlock", caption: GetTranslation("insertTextBlock"), "", pictureID: "autotext", shortcutKey: Keys.F4, Keys.None, -1));
+                _ = m_CommandManager.CreateCommand(command: new PrintCommand(control: TextEditor), "print", caption: GetTranslation("print"), "", pictureID: "printall", shortcutKey: Keys.None, Keys.None);
             }
             catch (Exception ex)
             {
@@ -211,26 +211,26 @@ namespace Nortavex.Controls
         {
             try
             {
-                _ = m_CommandManager.CreateCommand(command: new ShowFontFormCommand(control: TextEditor), commandName: "font", caption: GetTranslation(name: "font"), statusText: "", pictureID: "font", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorChangeFontColorCommand(control: TextEditor), commandName: "fontColor", caption: GetTranslation(name: "fontColor"), statusText: "", pictureID: "font_color", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorChangeFontBackColorCommand(control: TextEditor), commandName: "fontBackColor", caption: GetTranslation(name: "fontBackColor"), statusText: "", pictureID: "back_color", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new ToggleFontBoldCommand(control: TextEditor), commandName: "bold", caption: GetTranslation(name: "bold"), statusText: "", pictureID: "font_bold", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new ToggleFontItalicCommand(control: TextEditor), commandName: "italic", caption: GetTranslation(name: "italic"), statusText: "", pictureID: "font_italic", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new ToggleFontUnderlineCommand(control: TextEditor), commandName: "underline", caption: GetTranslation(name: "underline"), statusText: "", pictureID: "font_underline", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new ToggleParagraphAlignmentLeftCommand(control: TextEditor), commandName: "leftAlign", caption: GetTranslation(name: "leftAlign"), statusText: "", pictureID: "left", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new ToggleParagraphAlignmentCenterCommand(control: TextEditor), commandName: "centerAlign", caption: GetTranslation(name: "centerAlign"), statusText: "", pictureID: "center", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new ToggleParagraphAlignmentRightCommand(control: TextEditor), commandName: "rightAlign", caption: GetTranslation(name: "rightAlign"), statusText: "", pictureID: "right", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new ToggleParagraphAlignmentJustifyCommand(control: TextEditor), commandName: "justifyAlign", caption: GetTranslation(name: "justifyAlign"), statusText: "", pictureID: "align_full", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new IncrementIndentCommand(control: TextEditor), commandName: "incIndent", caption: GetTranslation(name: "incIndent"), statusText: "", pictureID: "paragraph_indent", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new DecrementIndentCommand(control: TextEditor), commandName: "decIndent", caption: GetTranslation(name: "decIndent"), statusText: "", pictureID: "paragraph_outdent", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new ShowParagraphFormCommand(control: TextEditor), commandName: "paragraph", caption: GetTranslation(name: "paragraph"), statusText: "", pictureID: "paragraph", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorBulletedNumberingListCommand(control: TextEditor, type: TextEditorBulletedNumberingListCommand.ListType.Bullet, form: this), commandName: "bullets", caption: GetTranslation(name: "bullets"), statusText: "", pictureID: "bullets", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorBulletedNumberingListCommand(control: TextEditor, type: TextEditorBulletedNumberingListCommand.ListType.Number, form: this), commandName: "numbering", caption: GetTranslation(name: "numbering"), statusText: "", pictureID: "paragraph_numbering", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorInsertHyperlinkCommand(control: TextEditor, form: this), commandName: "insertHyperlink", caption: GetTranslation(name: "insertHyperlink"), statusText: "", pictureID: "GenHyperlinkAdd", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorDeleteHyperlinkCommand(control: TextEditor, form: this), commandName: "deleteHyperlink", caption: GetTranslation(name: "deleteHyperlink"), statusText: "", pictureID: "GenHyperlinkRemove", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorEditHyperlinkCommand(control: TextEditor, form: this), commandName: "editHyperlink", caption: GetTranslation(name: "editHyperlink"), statusText: "", pictureID: "GenHyperlinkEdit", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorAddAnchorCommand(control: TextEditor, form: this), commandName: "addAnchor", caption: GetTranslation(name: "addAnchor"), statusText: "", pictureID: "GenAnchorAdd", shortcutKey: Keys.None, shortcutKey2: Keys.None);
-                _ = m_CommandManager.CreateCommand(command: new TextEditorDeleteAnchorCommand(control: TextEditor, form: this), commandName: "deleteAnchor", caption: GetTranslation(name: "deleteAnchor"), statusText: "", pictureID: "GenAnchorRemove", shortcutKey: Keys.None, shortcutKey2: Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new ShowFontFormCommand(control: TextEditor), "font", caption: GetTranslation("font"), "", pictureID: "font", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorChangeFontColorCommand(control: TextEditor), "fontColor", caption: GetTranslation("fontColor"), "", pictureID: "font_color", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorChangeFontBackColorCommand(control: TextEditor), "fontBackColor", caption: GetTranslation("fontBackColor"), "", pictureID: "back_color", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new ToggleFontBoldCommand(control: TextEditor), "bold", caption: GetTranslation("bold"), "", pictureID: "font_bold", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new ToggleFontItalicCommand(control: TextEditor), "italic", caption: GetTranslation("italic"), "", pictureID: "font_italic", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new ToggleFontUnderlineCommand(control: TextEditor), "underline", caption: GetTranslation("underline"), "", pictureID: "font_underline", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new ToggleParagraphAlignmentLeftCommand(control: TextEditor), "leftAlign", caption: GetTranslation("leftAlign"), "", pictureID: "left", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new ToggleParagraphAlignmentCenterCommand(control: TextEditor), "centerAlign", caption: GetTranslation("centerAlign"), "", pictureID: "center", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new ToggleParagraphAlignmentRightCommand(control: TextEditor), "rightAlign", caption: GetTranslation("rightAlign"), "", pictureID: "right", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new ToggleParagraphAlignmentJustifyCommand(control: TextEditor), "justifyAlign", caption: GetTranslation("justifyAlign"), "", pictureID: "align_full", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new IncrementIndentCommand(control: TextEditor), "incIndent", caption: GetTranslation("incIndent"), "", pictureID: "paragraph_indent", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new DecrementIndentCommand(control: TextEditor), "decIndent", caption: GetTranslation("decIndent"), "", pictureID: "paragraph_outdent", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new ShowParagraphFormCommand(control: TextEditor), "paragraph", caption: GetTranslation("paragraph"), "", pictureID: "paragraph", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorBulletedNumberingListCommand(control: TextEditor, TextEditorBulletedNumberingListCommand.ListType.Bullet, this), "bullets", caption: GetTranslation("bullets"), "", pictureID: "bullets", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorBulletedNumberingListCommand(control: TextEditor, TextEditorBulletedNumberingListCommand.ListType.Number, this), "numbering", caption: GetTranslation("numbering"), "", pictureID: "paragraph_numbering", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorInsertHyperlinkCommand(control: TextEditor, this), "insertHyperlink", caption: GetTranslation("insertHyperlink"), "", pictureID: "GenHyperlinkAdd", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorDeleteHyperlinkCommand(control: TextEditor, this), "deleteHyperlink", caption: GetTranslation("deleteHyperlink"), "", pictureID: "GenHyperlinkRemove", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorEditHyperlinkCommand(control: TextEditor, this), "editHyperlink", caption: GetTranslation("editHyperlink"), "", pictureID: "GenHyperlinkEdit", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorAddAnchorCommand(control: TextEditor, this), "addAnchor", caption: GetTranslation("addAnchor"), "", pictureID: "GenAnchorAdd", shortcutKey: Keys.None, Keys.None);
+                _ = m_CommandManager.CreateCommand(command: new TextEditorDeleteAnchorCommand(control: TextEditor, this), "deleteAnchor", caption: GetTranslation("deleteAnchor"), "", pictureID: "GenAnchorRemove", shortcutKey: Keys.None, Keys.None);
             }
             catch (Exception ex)
             {
@@ -322,37 +322,37 @@ namespace Nortavex.Controls
             if (m_RtfShortcutsEnabled)
             {
                 m_RtfShortcutsEnabled = false;
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control | Keys.Alt, shortcutKey: Keys.Subtract);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.Right);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.Oemcomma);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.OemPeriod);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.Oemplus);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.Return);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.D1);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.D2);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.D5);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.Return);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.K);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.OemCloseBrackets);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.OemOpenBrackets);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.Oemplus);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.Space);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.Subtract);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Shift, shortcutKey: Keys.Return);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Shift, shortcutKey: Keys.Space);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Shift, shortcutKey: Keys.Tab);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control | Keys.Alt, shortcutKey: Keys.Subtract);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.Right);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.Oemcomma);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.OemPeriod);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.Oemplus);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Shift | Keys.Control, shortcutKey: Keys.Return);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.D1);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.D2);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.D5);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.Return);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.K);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.OemCloseBrackets);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.OemOpenBrackets);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.Oemplus);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.Space);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.Subtract);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Shift, shortcutKey: Keys.Return);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Shift, shortcutKey: Keys.Space);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Shift, shortcutKey: Keys.Tab);
                 // Tab is removed without a modifier, so in plain text Tab falls back to its
                 // default handling.
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.None, shortcutKey: Keys.Tab);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.None, shortcutKey: Keys.Tab);
 
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.D);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.B);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.I);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.U);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.L);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.E);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.R);
-                _ = TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.J);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.D);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.B);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.I);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.U);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.L);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.E);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.R);
+                TextEditor.RemoveShortcutKey(shortcut: Keys.Control, shortcutKey: Keys.J);
             }
         }
 
@@ -391,23 +391,23 @@ namespace Nortavex.Controls
             // editing.
             if (!ReadOnly)
             {
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "insertTextBlock"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddSeparator();
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "undo"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "redo"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddSeparator();
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "cut"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("insertTextBlock"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                m_ContextMenuManager.AddSeparator();
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("undo"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("redo"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                m_ContextMenuManager.AddSeparator();
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("cut"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
             }
-            _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "copy"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+            _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("copy"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
             if (!ReadOnly)
             {
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "paste"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("paste"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
                 // The spell checker language menu only makes sense when the text can be changed,
                 // so it sits inside the editable branch.
                 ConfigureSpellCheckerLanguageMenu();
             }
-            _ = m_ContextMenuManager.AddSeparator();
-            _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "print"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+            m_ContextMenuManager.AddSeparator();
+            _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("print"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
         }
 
         private void HtmlContextMenu()
@@ -420,9 +420,9 @@ namespace Nortavex.Controls
             // All formatting items are hidden when the control is read-only.
             if (!ReadOnly)
             {
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "font"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "fontColor"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "fontBackColor"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("font"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("fontColor"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("fontBackColor"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
                 CharacterProperties newProperties = null;
                 // With no selection, the character after the caret is read, so the check marks
                 // show the formatting at the caret.
@@ -434,18 +434,18 @@ namespace Nortavex.Controls
                 {
                     newProperties = TextEditor.Document.BeginUpdateCharacters(position: TextEditor.Document.CaretPosition, length: 1);
                 }
-                MenuItem bold = m_ContextMenuManager.AddCommandButton(command: m_CommandManager.GetCommand(commandName: "bold"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                MenuItem bold = m_ContextMenuManager.AddCommandButton(command: m_CommandManager.GetCommand("bold"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
                 // Bold and Italic are null when the range has mixed formatting. Null is treated as
                 // unchecked.
                 bold.Checked = newProperties.Bold != null && (bool)newProperties.Bold;
-                MenuItem italic = m_ContextMenuManager.AddCommandButton(command: m_CommandManager.GetCommand(commandName: "italic"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                MenuItem italic = m_ContextMenuManager.AddCommandButton(command: m_CommandManager.GetCommand("italic"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
                 italic.Checked = newProperties.Italic != null && (bool)newProperties.Italic;
-                MenuItem underline = m_ContextMenuManager.AddCommandButton(command: m_CommandManager.GetCommand(commandName: "underline"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                MenuItem underline = m_ContextMenuManager.AddCommandButton(command: m_CommandManager.GetCommand("underline"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
                 underline.Checked = newProperties.Underline != null && newProperties.Underline != UnderlineType.None;
                 // Every BeginUpdateCharacters must be matched by EndUpdateCharacters. Nothing is
                 // changed here, the properties are only read.
-                _ = TextEditor.Document.EndUpdateCharacters(properties: newProperties);
-                _ = m_ContextMenuManager.AddSeparator();
+                TextEditor.Document.EndUpdateCharacters(properties: newProperties);
+                m_ContextMenuManager.AddSeparator();
 
 
                 string pictureID = "";
@@ -467,38 +467,38 @@ namespace Nortavex.Controls
                         break;
                 }
 
-                MenuItem mnAligment = m_ContextMenuManager.AddMenuItem("aligment", m_Localization["aligment"], "", pictureId: pictureID);
-                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnAligment, command: m_CommandManager.GetCommand(commandName: "justifyAlign"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnAligment, command: m_CommandManager.GetCommand(commandName: "leftAlign"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnAligment, command: m_CommandManager.GetCommand(commandName: "centerAlign"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnAligment, command: m_CommandManager.GetCommand(commandName: "rightAlign"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "incIndent"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "decIndent"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "paragraph"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddSeparator();
+                MenuItem mnAligment = m_ContextMenuManager.AddMenuItem("aligment", m_Localization["aligment"], "", pictureID);
+                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnAligment, command: m_CommandManager.GetCommand("justifyAlign"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnAligment, command: m_CommandManager.GetCommand("leftAlign"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnAligment, command: m_CommandManager.GetCommand("centerAlign"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnAligment, command: m_CommandManager.GetCommand("rightAlign"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("incIndent"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("decIndent"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("paragraph"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                m_ContextMenuManager.AddSeparator();
 
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "bullets"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "numbering"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddSeparator();
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("bullets"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("numbering"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                m_ContextMenuManager.AddSeparator();
 
                 MenuItem mnImageInsert = m_ContextMenuManager.AddMenuItem("insertImage", m_Localization["insertImage"], "", "picture");
-                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnImageInsert, command: m_CommandManager.GetCommand(commandName: "fromFile"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnImageInsert, command: m_CommandManager.GetCommand(commandName: "fromDocMng"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnImageInsert, command: m_CommandManager.GetCommand("fromFile"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                _ = m_ContextMenuManager.AddCommandToMenuItem(menuItem: mnImageInsert, command: m_CommandManager.GetCommand("fromDocMng"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
 
                 // Hyperlink and anchor items are shown only while HyperlinksActive is set. It is
                 // set from the "DetectUrls" property.
                 if (HyperlinksActive)
                 {
-                    _ = m_ContextMenuManager.AddSeparator();
-                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "insertHyperlink"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "editHyperlink"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "deleteHyperlink"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                    m_ContextMenuManager.AddSeparator();
+                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("insertHyperlink"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("editHyperlink"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("deleteHyperlink"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
 
-                    _ = m_ContextMenuManager.AddSeparator();
-                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "addAnchor"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
-                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand(commandName: "deleteAnchor"), onClickDelegate: new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                    m_ContextMenuManager.AddSeparator();
+                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("addAnchor"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
+                    _ = m_ContextMenuManager.AddCommand(command: m_CommandManager.GetCommand("deleteAnchor"), new MenuItem.OnClickEventHandler(OnContextMenuItemClick));
                 }
-                _ = m_ContextMenuManager.AddSeparator();
+                m_ContextMenuManager.AddSeparator();
             }
         }
 
@@ -582,14 +582,14 @@ namespace Nortavex.Controls
             {
                 // BW2 HTML is converted to RTF first and then loaded as RTF. The default style is
                 // applied after loading, because the converted text brings none of its own.
-                if (FormattedTextConverter.IsBW2Html(s: content))
+                if (FormattedTextConverter.IsBW2Html(content))
                 {
                     appliedDefaultStyle = true;
-                    content = FormattedTextConverter.ConvertBW2HtmlToRtf(bw2Html: content);
+                    content = FormattedTextConverter.ConvertBW2HtmlToRtf(content);
                 }
-                if (FormattedTextConverter.IsRtf(s: content))
+                if (FormattedTextConverter.IsRtf(content))
                 {
-                    LoadRtfDocument(text: content);
+                    LoadRtfDocument(content);
                 }
                 else
                 {
@@ -615,16 +615,16 @@ namespace Nortavex.Controls
             bool appliedDefaultStyle = false;
             if (!string.IsNullOrEmpty(value: content))
             {
-                if (FormattedTextConverter.IsBW2Html(s: content))
+                if (FormattedTextConverter.IsBW2Html(content))
                 {
                     appliedDefaultStyle = true;
-                    content = FormattedTextConverter.ConvertBW2HtmlToRtf(bw2Html: content);
+                    content = FormattedTextConverter.ConvertBW2HtmlToRtf(content);
                 }
-                if (FormattedTextConverter.IsRtf(s: content))
+                if (FormattedTextConverter.IsRtf(content))
                 {
                     // RTF content goes through the rich document only to take out its text.
                     // Formatting is then dropped by loading that text as plain text.
-                    LoadRtfDocument(text: content);
+                    LoadRtfDocument(content);
                     content = TextEditor.Document.Text;
                 }
                 LoadTextDocument(content: content);

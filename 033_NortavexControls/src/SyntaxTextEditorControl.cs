@@ -20,8 +20,8 @@ using Nortavex.Diagnostics.Extensions;
 using System.Collections;
 using DevExpress.Portable;
 using DevExpress.XtraBars;
-using DevExpress.XtraPrinting.Native;
 using System.IO;
+using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 
 namespace Nortavex.Controls
 {

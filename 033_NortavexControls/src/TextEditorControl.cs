@@ -584,7 +584,7 @@ namespace Nortavex.Controls
                 try
                 {
                     TextEditor.ReadOnly = true;
-                    TextEditor.ActiveView.BackColor = Skin.ControlSkin.GetSpecialControlColor(ControlState.Disabled, Container.Backcolor);
+                    TextEditor.ActiveView.BackColor = Skin.ControlSkin[OblaTec.BW2Browser.Skin.ControlState.Disabled, Container.Backcolor];
                 }
                 finally
                 {
@@ -597,7 +597,7 @@ namespace Nortavex.Controls
                 try
                 {
                     TextEditor.ReadOnly = false;
-                    TextEditor.ActiveView.BackColor = Skin.ControlSkin.GetSpecialControlColor(ControlState.Valid, Container.Backcolor);
+                    TextEditor.ActiveView.BackColor = Skin.ControlSkin[OblaTec.BW2Browser.Skin.ControlState.Enabled, Container.Backcolor];
                 }
                 finally
                 {
@@ -925,7 +925,7 @@ namespace Nortavex.Controls
                 TextEditor.Document.BeginUpdate();
                 try
                 {
-                    if(FormattedTextConverter.IsBw2Html(text))
+                    if(FormattedTextConverter.IsBW2Html(text))
                     {
                         text      = FormattedTextConverter.ConvertBW2HtmlToRtf(text);
                         TextEditor.Document.InsertRtfText(pos, text);

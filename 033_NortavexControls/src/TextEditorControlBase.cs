@@ -11,7 +11,6 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Skin;
 using OblaTec.BW2Browser.Infos;
 
-using DevExpress.XtraEditors.DXErrorProvider;
 using DevExpress.XtraRichEdit;
 using DevExpress.XtraRichEdit.API.Native;
 using Nortavex.Controls.TextEditor;
@@ -171,8 +170,8 @@ namespace Nortavex.Controls
                     new Rectangle(0, 0, this.CaptionWidth, Size.Height),
                     this.CurrentCaption,
                     ControlState.Normal,
-                    CaptionState.Normal,
-                    new TextRenderInfo(TextAlignment.Near, TextAlignment.Near, StringTrimming.EllipsisCharacter));
+                    0,
+                    new TextRenderInfo(OblaTec.BW2Browser.Skin.TextAlignment.Left, OblaTec.BW2Browser.Skin.TextAlignment.Left, StringTrimming.EllipsisCharacter));
             }
 
             Skin.ControlSkin.DrawInputControl(
@@ -180,7 +179,7 @@ namespace Nortavex.Controls
                 new Rectangle(this.CaptionWidth, 0, Size.Width - this.CaptionWidth, Size.Height),
                 captionSize.Height,
                 ControlState.Normal,
-                ControlCaption.Left
+                ControlCaption.WindowsWrapperControl
                 );
         }
 
@@ -208,7 +207,7 @@ namespace Nortavex.Controls
         {
             try
             {
-                IBrowseable[] SearchGroupInfo = base.Container.ControlDataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos["271396b1-c9a5-4916-91a3-7b656e53fb1b"].AdditionalGroupMembers;
+                IBrowseable[] SearchGroupInfo = base.Container.ControlDataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos["271396b1-c9a5-4916-91a3-7b656e53fb1b"].Members();
                 if (SearchGroupInfo.GetUpperBound(0) >= 0)
                 {
                     long itemID = 0L;
@@ -714,7 +713,7 @@ namespace Nortavex.Controls
 
             string CURRENTTLANGUAGE = "[{currentlanguage}]";
 
-            string currentLanguageId = string.Format("{0:D2}", base.Container.ControlDataProvider.Portal.User.get_Languages(0));
+            string currentLanguageId = string.Format("{0:D2}", base.Container.ControlDataProvider.Portal.User[0]);
             string propName = null;
 
             if (propertyNameTemplate == "[prefix]_Code")

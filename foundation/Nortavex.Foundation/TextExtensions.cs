@@ -12,5 +12,13 @@ namespace Nortavex
         {
             return string.IsNullOrEmpty(text) ? fallback : text;
         }
+
+        /// <summary>
+        /// Whether the text ends with the value, compared in the invariant culture ignoring case.
+        /// </summary>
+        public static bool EndsWithInvariantCultureIgnoreCase(this string text, string value)
+        {
+            return text.EndsWith(value, System.StringComparison.InvariantCultureIgnoreCase);
+        }
     }
 }

@@ -9,7 +9,6 @@ using DevExpress.XtraBars;
 using DevExpress.Utils;
 using DevExpress.XtraEditors.Repository;
 using DevExpress.XtraEditors.Drawing;
-using DevExpress.XtraSpellChecker.Forms;
 using DevExpress.Skins;
 using DevExpress.Skins.XtraForm;
 

@@ -85,7 +85,7 @@ namespace Nortavex.Controls.TextEditor
         {
             MenuItem result = m_Menu.Add(
                 key,
-                CheckBoxMenuItem.CheckBoxStyle.Standard,
+                CheckBoxMenuItem.CheckBoxStyle.CheckBox,
                 check,
                 caption,
                 pictureID,

@@ -130,12 +130,12 @@ namespace Nortavex.Controls.TextEditor
         {
             MenuItem.OnClickEventHandler itemClickEvent = new MenuItem.OnClickEventHandler(this.OnDictionaryClick);
 
-            MenuItem none = item.Add(None, CheckBoxMenuItem.CheckBoxStyle.None, String.Equals(this.currentDictionaryKey, None), this.ownerEditorControl.GetTranslation(None));
+            MenuItem none = item.Add(None, CheckBoxMenuItem.CheckBoxStyle.CheckBox, String.Equals(this.currentDictionaryKey, None), this.ownerEditorControl.GetTranslation(None));
             none.OnClick += itemClickEvent;
 
             foreach (String dictionaryKey in SpellCheckerDictionariesFactory.GetInstance(this.portal).GetDictionaryKeys())
             {
-                MenuItem dictionaryItem = item.Add(dictionaryKey, CheckBoxMenuItem.CheckBoxStyle.None, String.Equals(this.currentDictionaryKey, dictionaryKey), this.ownerEditorControl.GetTranslation(dictionaryKey));
+                MenuItem dictionaryItem = item.Add(dictionaryKey, CheckBoxMenuItem.CheckBoxStyle.CheckBox, String.Equals(this.currentDictionaryKey, dictionaryKey), this.ownerEditorControl.GetTranslation(dictionaryKey));
                 dictionaryItem.OnClick += itemClickEvent;
             }
         }
@@ -396,7 +396,7 @@ namespace Nortavex.Controls.TextEditor
         private void InitLocalization()
         {
             String query = "SELECT SpellCheckerDictionary_ID, SpellCheckerDictionary_LanguageCode FROM tbw2SpellCheckerDictionary";
-            Table spellCheckerDictionary = this.m_Portal.GetTableNoCacheUpdate(query);
+            OblaTec.BW2Browser.Tools.Table spellCheckerDictionary = this.m_Portal.GetTableNoCacheUpdate(query);
 
             // Duplicate language codes keep the first translation found.
             for (int row = 0; row < spellCheckerDictionary.Rows.Count; row++)
@@ -758,7 +758,7 @@ namespace Nortavex.Controls.TextEditor
                 query += " WHERE (SpellCheckerWord_User_ID Is NULL OR SpellCheckerWord_User_ID = " + this.m_Portal.User.ID + ")";
                 query += " AND SpellCheckerWord_BOID IN (" + this.m_Portal.GetItemIDbyGUID(SpellCheckerDictionaries.WordGlobalGUID) + ", " + this.m_Portal.GetItemIDbyGUID(SpellCheckerDictionaries.WordPersonnelGUID) + ")";
                 
-                Table dictWords = this.m_Portal.GetTableNoCacheUpdate(query);
+                OblaTec.BW2Browser.Tools.Table dictWords = this.m_Portal.GetTableNoCacheUpdate(query);
                 List<string> dictionaryWords = new List<string>();
                 for (int i = 0; i < dictWords.RowCount; i++)
                 {

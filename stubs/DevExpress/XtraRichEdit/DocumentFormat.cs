@@ -7,6 +7,8 @@ namespace DevExpress.XtraRichEdit
 		Rtf,
 		OpenXml,
 		/// <summary>Binary Word 97-2003; this stand-in can neither read nor write it.</summary>
-		Doc
+		Doc,
+		Html,
+		PlainText
 	}
 }

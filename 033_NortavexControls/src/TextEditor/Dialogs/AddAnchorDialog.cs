@@ -22,9 +22,9 @@ namespace Nortavex.Controls.TextEditor.Dialogs
         protected override void OnCreate()
         {
             base.OnCreate();
-            this.Properties.Add("Runtime_AnchorName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.None, 0);
+            this.Properties.Add("Runtime_AnchorName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
             // Holds the existing anchors as list items; its int32 value is not used here.
-            this.Properties.Add("Runtime_Anchors", BusinessProperty.BusinessPropertyDataTypeEnum.int32, true, PropertyInfo.ContentType.None, 0);
+            this.Properties.Add("Runtime_Anchors", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)
@@ -60,12 +60,12 @@ namespace Nortavex.Controls.TextEditor.Dialogs
             base.OnLayout();
             // Filled here rather than in OnCreate because the host controls only exist once layout
             // runs; checkAnchorName relies on this field.
-            this.m_lstAnchors = (List)this.Host.get_Control("lstAnchors");
+            this.m_lstAnchors = (List)this.Host["lstAnchors"];
             if (this.Properties["Runtime_Anchors"].ListItems != null && this.Properties["Runtime_Anchors"].ListItems.Count > 0)
             {
                 for (var i = 0; i < this.Properties["Runtime_Anchors"].ListItems.Count; i++)
                 {
-                    this.m_lstAnchors.List.Add(this.Properties["Runtime_Anchors"].ListItems[i]);
+                    this.m_lstAnchors.abf.Add(this.Properties["Runtime_Anchors"].ListItems[i]);
                 }
             }
         }
@@ -92,7 +92,7 @@ namespace Nortavex.Controls.TextEditor.Dialogs
                 return false;
             }
             // The list keys are assumed to be lower-case anchor names.
-            if (this.m_lstAnchors.List.KeyExists(anchor.ToLower(CultureInfo.InvariantCulture)))
+            if (this.m_lstAnchors.abf.KeyExists(anchor.ToLower(CultureInfo.InvariantCulture)))
             {
                 this.ShowInformation<IInteractive>("AnchorAlreadyExist", "MsgBoxWarning", true);
                 return false;

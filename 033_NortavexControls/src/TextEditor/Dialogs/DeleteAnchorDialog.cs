@@ -16,8 +16,8 @@ namespace Nortavex.Controls.TextEditor.Dialogs
         protected override void OnCreate()
         {
             base.OnCreate();
-            this.Properties.Add("Runtime_Anchors", BusinessProperty.BusinessPropertyDataTypeEnum.int32, true, PropertyInfo.ContentType.None, 0);
-            this.Properties.Add("Runtime_DeletedAnchors", BusinessProperty.BusinessPropertyDataTypeEnum.int32, true, PropertyInfo.ContentType.None, 0).ListItems = new ListItems(true);
+            this.Properties.Add("Runtime_Anchors", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("Runtime_DeletedAnchors", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0).ListItems = new ListItems(true);
             // Removed anchors gather here and are only copied to Runtime_DeletedAnchors on OK, so
             // Cancel leaves the result empty.
             this.m_AnchorsForDelete = new ListItems(true);
@@ -46,7 +46,7 @@ namespace Nortavex.Controls.TextEditor.Dialogs
         protected override void OnLayout()
         {
             base.OnLayout();
-            this.m_lstAnchors = (List)this.Host.get_Control("lstAnchors");
+            this.m_lstAnchors = (List)this.Host["lstAnchors"];
             this.m_lstAnchors.AfterRemoveItem += new List.AfterRemoveItemEventHandler(this.m_lstAnchors_AfterRemoveItem);
             // Removes the list's Add menu entry because this dialog only deletes.
             this.m_lstAnchors.MenuItem.get_Item("Add").Remove();
@@ -55,7 +55,7 @@ namespace Nortavex.Controls.TextEditor.Dialogs
             {
                 for (var i = 0; i < this.Properties["Runtime_Anchors"].ListItems.Count; i++)
                 {
-                    this.m_lstAnchors.List.Add(this.Properties["Runtime_Anchors"].ListItems[i]);
+                    this.m_lstAnchors.abf.Add(this.Properties["Runtime_Anchors"].ListItems[i]);
                 }
             }
         }
@@ -75,9 +75,9 @@ namespace Nortavex.Controls.TextEditor.Dialogs
         {
             // Moves the selection to the first remaining item after a removal so one is always
             // selected while the list is not empty.
-            if (this.m_lstAnchors.List.SelectedItem == null && this.m_lstAnchors.List.Count > 0)
+            if (this.m_lstAnchors.abf.SelectedItem == null && this.m_lstAnchors.abf.Count > 0)
             {
-                this.m_lstAnchors.List[0].Selected = true;
+                this.m_lstAnchors.abf[0].Selected = true;
             }
             // Keyed by anchor key, so removing the same anchor twice records it once.
             if (!this.m_AnchorsForDelete.KeyExists(Item.Key))

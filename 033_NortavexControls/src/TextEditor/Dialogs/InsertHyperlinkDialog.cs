@@ -21,18 +21,18 @@ namespace Nortavex.Controls.TextEditor.Dialogs
         protected override void OnCreate()
         {
             base.OnCreate();
-            this.Properties.Add("Runtime_Link", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.None, 0);
-            this.Properties.Add("Runtime_Text", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.None, 0);
-            this.Properties.Add("Runtime_Tooltip", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.None, 0);
-            this.Properties.Add("Runtime_Subject", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.None, 0);
-            this.Properties.Add("Runtime_OpenInNewWindow", BusinessProperty.BusinessPropertyDataTypeEnum.boolean, true, PropertyInfo.ContentType.None, 0);
+            this.Properties.Add("Runtime_Link", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("Runtime_Text", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("Runtime_Tooltip", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("Runtime_Subject", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("Runtime_OpenInNewWindow", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
             var listItems = new ListItems(true);
             // Only URL is added to the type choice here, and the value starts at 0.
             listItems.AddEnum(HyperlinkType.URL, null);
-            var setProperty = this.Properties.Add("Runtime_HyperlinkType", BusinessProperty.BusinessPropertyDataTypeEnum.int32, true, PropertyInfo.ContentType.None, 0);
+            var setProperty = this.Properties.Add("Runtime_HyperlinkType", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             setProperty.ListItems = listItems;
             setProperty.Value = 0;
-            this.Properties.Add("Runtime_ExistingAnchors", BusinessProperty.BusinessPropertyDataTypeEnum.int32, true, PropertyInfo.ContentType.None, 0);
+            this.Properties.Add("Runtime_ExistingAnchors", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
         }
 
         protected override void OnControlEvent(Control sender, ControlEventArg e)
@@ -92,12 +92,12 @@ namespace Nortavex.Controls.TextEditor.Dialogs
                 InputControl runtime_LinkControl = null;
                 if (this.Host != null)
                 {
-                    runtime_LinkControl = (InputControl)this.Host.get_Control("icLink");
+                    runtime_LinkControl = (InputControl)this.Host["icLink"];
                 }
                 Control btnOpen = null;
                 if (this.Host != null)
                 {
-                    btnOpen = this.Host.get_Control("BtnOpen");
+                    btnOpen = this.Host["BtnOpen"];
                 }
                 // Nothing is changed unless both the subject control and the link input exist;
                 // btnOpen is used without its own null check.
@@ -188,12 +188,12 @@ namespace Nortavex.Controls.TextEditor.Dialogs
             InputControl runtime_LinkControl = null;
             if (this.Host != null)
             {
-                runtime_LinkControl = (InputControl)this.Host.get_Control("icLink");
+                runtime_LinkControl = (InputControl)this.Host["icLink"];
             }
             Control btnOpen = null;
             if (this.Host != null)
             {
-                btnOpen = this.Host.get_Control("BtnOpen");
+                btnOpen = this.Host["BtnOpen"];
             }
             if (runtime_DescriptionControl != null && runtime_LinkControl != null)
             {
@@ -243,7 +243,7 @@ namespace Nortavex.Controls.TextEditor.Dialogs
         {
             if (string.IsNullOrEmpty((string)this.Properties["Runtime_Link"].Value))
             {
-                var control = (InputControl)this.Host.get_Control("icLink");
+                var control = (InputControl)this.Host["icLink"];
                 this.ShowInformation<IInteractive>(this.GetCaptionByKey("DataMissing").Replace("[{Caption}]", this.GetCaptionByKey(control.CaptionKey)),
                                                    "MsgBoxWarning",
                                                    true);

@@ -41,7 +41,7 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                 }
 
                 item.Properties["Runtime_Anchors"].ListItems = listItems;
-                if (item.ShowDialog() == BusinessItem.BW2DialogResult.bwdrOK)
+                if (item.ShowDialog() == BusinessItem.BW2DialogResult.OK)
                 {
                     // Convert.ToString turns a null value into an empty string, which AddAnchor
                     // receives as it is.

@@ -12,13 +12,8 @@ using DevExpress.Utils.Commands;
 
 using DevExpress.XtraRichEdit;
 using DevExpress.XtraRichEdit.Commands;
-using DevExpress.XtraRichEdit.Commands.Internal;
-using DevExpress.XtraRichEdit.Utils;
 using DevExpress.XtraRichEdit.Export;
-using DevExpress.XtraRichEdit.Export.Txt;
-using DevExpress.XtraRichEdit.Export.Rtf;
 using DevExpress.XtraRichEdit.Export.Html;
-using DevExpress.XtraRichEdit.Export.OpenXml;
 using DevExpress.XtraRichEdit.Services;
 
 namespace Nortavex.Controls.TextEditor.TextEditorCommands

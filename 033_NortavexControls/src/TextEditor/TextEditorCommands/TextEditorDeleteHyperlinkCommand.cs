@@ -15,12 +15,8 @@ using DevExpress.Utils.Commands;
 using DevExpress.XtraRichEdit;
 using DevExpress.XtraRichEdit.API.Native;
 using DevExpress.XtraRichEdit.Commands;
-using DevExpress.XtraRichEdit.Commands.Internal;
 using DevExpress.XtraRichEdit.Export;
-using DevExpress.XtraRichEdit.Export.Txt;
-using DevExpress.XtraRichEdit.Export.Rtf;
 using DevExpress.XtraRichEdit.Export.Html;
-using DevExpress.XtraRichEdit.Export.OpenXml;
 
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;

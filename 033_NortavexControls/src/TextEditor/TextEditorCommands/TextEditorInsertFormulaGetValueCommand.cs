@@ -81,7 +81,7 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                     OblaTec.BW2Browser.BusinessObjects.BusinessItem item = null;
                     try
                     {
-                        item = m_Portal.OpenItem(lngSelectedItem, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.ReadOnly);
+                        item = m_Portal.OpenItem(lngSelectedItem, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly);
                         long lngBOID = m_Portal.GetItemBOID(lngSelectedItem);
                         // When the record's business object has a caption column, the caption
                         // comes from the item that column points to; otherwise from the chosen

@@ -34,7 +34,7 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
 
                     try
                     {
-                        OblaTec.BW2Browser.BusinessObjects.AttachmentItem Item = (OblaTec.BW2Browser.BusinessObjects.AttachmentItem)m_Owner.Container.ControlDataProvider.Portal.OpenItem(strGuid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.ReadOnly);
+                        OblaTec.BW2Browser.BusinessObjects.AttachmentItem Item = (OblaTec.BW2Browser.BusinessObjects.AttachmentItem)m_Owner.Container.ControlDataProvider.Portal.OpenItem(strGuid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly);
                         byte[] tmp = Item.GetBytes();
                         // Image.FromStream needs the stream open for the image's lifetime, so the
                         // stream is not disposed here.
@@ -44,7 +44,7 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                         m_Owner.InsertPicture(img);
                         // Close is skipped when decoding or inserting throws; the error is only
                         // logged.
-                        Item.Close();
+                        ((OblaTec.BW2Browser.BusinessObjects.BusinessItem)Item).Close();
                     }
                     catch (Sys.Exception x2)
                     {

@@ -3,5 +3,15 @@ namespace DevExpress.Utils.Commands
 {
     public interface ICommandUIState
     {
+        bool Enabled { get; set; }
+        bool Visible { get; set; }
+        bool Checked { get; set; }
+        object EditValue { get; set; }
+    }
+
+    /// <summary>A UI state whose value has a type (its EditValue is the same value).</summary>
+    public interface IValueBasedCommandUIState<T> : ICommandUIState
+    {
+        T Value { get; set; }
     }
 }

@@ -75,7 +75,7 @@ namespace DevExpress.XtraRichEdit.Internal
 			return new RtfContent(result.ToString());
 		}
 
-		private static RtfNode Parse(string source)
+		internal static RtfNode Parse(string source)
 		{
 			int pos = source.IndexOf('{');
 			if (pos < 0 || !source.Substring(pos).StartsWith("{\\rtf", StringComparison.Ordinal))

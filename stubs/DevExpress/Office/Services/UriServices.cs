@@ -1,0 +1,58 @@
+// Stand-in for DevExpress (no registry serves it): the URI services of the document export and
+// import: where pictures and style sheets of exported HTML go, and where pictures of imported
+// HTML come from.
+using System.Collections.Generic;
+using System.IO;
+using DevExpress.Office.Utils;
+
+namespace DevExpress.Office.Services
+{
+	public interface IUriProvider
+	{
+		string CreateCssUri(string rootUri, string styleText, string relativeUri);
+		string CreateImageUri(string rootUri, OfficeImage image, string relativeUri);
+	}
+
+	public interface IUriStreamProvider
+	{
+		Stream GetStream(string uri);
+	}
+
+	public interface IUriStreamService
+	{
+		void RegisterProvider(IUriStreamProvider provider);
+		void UnregisterProvider(IUriStreamProvider provider);
+		Stream GetStream(string uri);
+	}
+
+	/// <summary>Asks the registered providers, the last registered first, then reads local files.</summary>
+	public class UriStreamService : IUriStreamService
+	{
+		private readonly List<IUriStreamProvider> providers = new List<IUriStreamProvider>();
+
+		public void RegisterProvider(IUriStreamProvider provider) => providers.Insert(0, provider);
+
+		public void UnregisterProvider(IUriStreamProvider provider) => providers.Remove(provider);
+
+		public Stream GetStream(string uri)
+		{
+			foreach (var provider in providers)
+			{
+				var stream = provider.GetStream(uri);
+				if (stream != null)
+					return stream;
+			}
+			string path = uri;
+			if (uri.StartsWith("file:", System.StringComparison.OrdinalIgnoreCase) && System.Uri.TryCreate(uri, System.UriKind.Absolute, out var fileUri))
+				path = fileUri.LocalPath;
+			try
+			{
+				return File.Exists(path) ? File.OpenRead(path) : null;
+			}
+			catch (System.ArgumentException)
+			{
+				return null;
+			}
+		}
+	}
+}

@@ -1,0 +1,48 @@
+// Stand-in for DevExpress (no registry serves it): the ids of the rich edit control's commands.
+namespace DevExpress.XtraRichEdit.Commands
+{
+	public enum RichEditCommandId
+	{
+		None,
+		Undo,
+		Redo,
+		CutSelection,
+		CopySelection,
+		PasteSelection,
+		InsertPicture,
+		ChangeFontForeColor,
+		ChangeFontBackColor,
+		ToggleFontBold,
+		ToggleFontItalic,
+		ToggleFontUnderline,
+		ToggleFontSuperscript,
+		IncreaseFontSize,
+		DecreaseFontSize,
+		IncrementFontSize,
+		DecrementFontSize,
+		ClearFormatting,
+		ToggleParagraphAlignmentLeft,
+		ToggleParagraphAlignmentCenter,
+		ToggleParagraphAlignmentRight,
+		ToggleParagraphAlignmentJustify,
+		IncrementIndent,
+		DecrementIndent,
+		ToggleNumberingListItem,
+		ToggleBulletedListItem,
+		ShowFontForm,
+		ShowParagraphForm,
+		ShowHyperlinkForm,
+		InsertEmDash,
+		InsertEnDash,
+		InsertLineBreak,
+		InsertNonBreakingSpace,
+		InsertPageBreak,
+		InsertColumnBreak,
+		SetSingleParagraphSpacing,
+		SetDoubleParagraphSpacing,
+		SetSesquialteralParagraphSpacing,
+		IncrementParagraphOutlineLevel,
+		TabKey,
+		ShiftTabKey
+	}
+}
