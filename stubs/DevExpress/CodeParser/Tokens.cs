@@ -14,7 +14,7 @@ namespace DevExpress.CodeParser
 	public enum TokenCategory
 	{
 		Text, Keyword, Identifier, String, Number, Operator, Comment, XmlComment, PreprocessorKeyword,
-		HtmlEntity, HtmlOperator, HtmlServerSideScript, HtmlAttributeValue, HtmlTagDelimiter, HtmlComment, HtmlElementName, HtmlAttributeName
+		HtmlEntity, HtmlOperator, HtmlServerSideScript, HtmlAttributeValue, HtmlTagDelimiter, HtmlComment
 	}
 
 	public struct SourcePoint
@@ -68,7 +68,6 @@ namespace DevExpress.CodeParser
 		private readonly List<Token> tokens = new List<Token>();
 
 		public int Count => tokens.Count;
-		public Token this[int index] => tokens[index];
 		public void Add(Token token) => tokens.Add(token);
 		public IEnumerator<Token> GetEnumerator() => tokens.GetEnumerator();
 		IEnumerator IEnumerable.GetEnumerator() => tokens.GetEnumerator();

@@ -48,8 +48,6 @@ namespace DevExpress.XtraRichEdit
 
 		public object GetService(Type serviceType) => services.Get(serviceType);
 
-		public void CreateNewDocument() => document.Text = string.Empty;
-
 		public void LoadDocument(string fileName)
 		{
 			using (var stream = File.OpenRead(fileName))

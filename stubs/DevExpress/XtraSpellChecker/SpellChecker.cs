@@ -69,7 +69,6 @@ namespace DevExpress.XtraSpellChecker
 	public class SpellChecker : Component, ISpellChecker
 	{
 		private readonly Dictionary<Control, bool> canCheck = new Dictionary<Control, bool>();
-		private readonly Dictionary<Control, bool> showMenu = new Dictionary<Control, bool>();
 
 		public SpellChecker()
 		{
@@ -135,7 +134,7 @@ namespace DevExpress.XtraSpellChecker
 		}
 
 		/// <summary>The misspelled words of a text: their start and length.</summary>
-		public IList<Tuple<int, int>> FindMisspelledWords(string text)
+		private IList<Tuple<int, int>> FindMisspelledWords(string text)
 		{
 			var result = new List<Tuple<int, int>>();
 			foreach (Match m in Regex.Matches(text ?? string.Empty, @"[\p{L}\p{M}'’-]+"))
@@ -147,34 +146,25 @@ namespace DevExpress.XtraSpellChecker
 			return result;
 		}
 
-		/// <summary>Checks the control's text; the misspelled words are given to the MisspelledWordsFound handlers.</summary>
-		public void Check(Control control)
+		/// <summary>
+		/// The misspelled words (start and length) of the control's text, none when the control is
+		/// not checked. This stand-in does not mark them on screen.
+		/// </summary>
+		public IList<Tuple<int, int>> Check(Control control)
 		{
 			if (control == null || !CanCheck(control))
-				return;
+				return new List<Tuple<int, int>>();
 			string text = (control as XtraRichEdit.RichEditControl)?.Text ?? control.Text;
-			MisspelledWordsFound?.Invoke(this, new MisspelledWordsEventArgs(control, FindMisspelledWords(text)));
+			return FindMisspelledWords(text);
 		}
-
-		public event EventHandler<MisspelledWordsEventArgs> MisspelledWordsFound;
 
 		public bool CanCheck(Control control) => !canCheck.TryGetValue(control, out bool value) || value;
 
 		public void SetCanCheckText(Control control, bool value) => canCheck[control] = value;
 
-		/// <summary>Whether the checker's own menu shows for the control (this stand-in has none).</summary>
-		public void SetShowSpellCheckMenu(Control control, bool value) => showMenu[control] = value;
-	}
-
-	public class MisspelledWordsEventArgs : EventArgs
-	{
-		public MisspelledWordsEventArgs(Control control, IList<Tuple<int, int>> words)
+		/// <summary>Whether the checker's own menu shows for the control; this stand-in has no menu of its own.</summary>
+		public void SetShowSpellCheckMenu(Control control, bool value)
 		{
-			Control = control;
-			Words = words;
 		}
-
-		public Control Control { get; }
-		public IList<Tuple<int, int>> Words { get; }
 	}
 }

@@ -22,7 +22,5 @@ namespace DevExpress.Office.Utils
 		public float HorizontalResolution => NativeImage?.HorizontalResolution ?? 96f;
 
 		public float VerticalResolution => NativeImage?.VerticalResolution ?? 96f;
-
-		public Size SizeInPixels => NativeImage?.Size ?? Size.Empty;
 	}
 }

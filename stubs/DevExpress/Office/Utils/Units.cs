@@ -11,8 +11,5 @@ namespace DevExpress.Office.Utils
 
 		public static Point DocumentsToPixels(Point point, float dpiX, float dpiY) =>
 			new Point((int)(point.X * dpiX / 300f), (int)(point.Y * dpiY / 300f));
-
-		public static Rectangle DocumentsToPixels(Rectangle rect, float dpiX, float dpiY) =>
-			Rectangle.FromLTRB((int)(rect.Left * dpiX / 300f), (int)(rect.Top * dpiY / 300f), (int)(rect.Right * dpiX / 300f), (int)(rect.Bottom * dpiY / 300f));
 	}
 }

@@ -40,10 +40,6 @@ namespace DevExpress.XtraRichEdit.API.Native
 
 		private List<Span> Spans => document.Model.Links;
 
-		public int Count => Spans.Count;
-
-		public Hyperlink this[int index] => new Hyperlink(document, Spans[index]);
-
 		public Hyperlink Create(DocumentRange range)
 		{
 			document.Model.CheckRange(range.Start.ToInt(), range.Length);

@@ -41,14 +41,7 @@ namespace DevExpress.XtraRichEdit.API.Native
 			return new DocumentImageSource { Data = new ImageData { Bytes = bytes, Image = System.Drawing.Image.FromStream(new MemoryStream(bytes)), Uri = uri } };
 		}
 
-		public static DocumentImageSource FromImage(Image image) => new DocumentImageSource { Data = new ImageData { Image = image } };
-
-		public static DocumentImageSource FromStream(Stream stream)
-		{
-			var ms = new MemoryStream();
-			stream.CopyTo(ms);
-			return new DocumentImageSource { Data = new ImageData { Bytes = ms.ToArray(), Image = System.Drawing.Image.FromStream(new MemoryStream(ms.ToArray())) } };
-		}
+		internal static DocumentImageSource FromImage(Image image) => new DocumentImageSource { Data = new ImageData { Image = image } };
 	}
 
 	public class ReadOnlyDocumentImageCollection : IEnumerable<DocumentImage>

@@ -118,7 +118,6 @@ namespace DevExpress.XtraRichEdit.API.Native
 	{
 		private readonly Section section = new Section();
 
-		public int Count => 1;
 		public Section this[int index] => index == 0 ? section : throw new System.ArgumentOutOfRangeException(nameof(index));
 	}
 }

@@ -53,8 +53,6 @@ namespace DevExpress.XtraRichEdit.API.Native
 			set { Format.ListLevel = value; document.Model.OnChanged(); }
 		}
 
-		public bool IsInList => Format.ListIndex >= 0;
-
 		public override bool Equals(object obj) => obj is Paragraph p && p.document == document && p.Index == Index;
 
 		public override int GetHashCode() => Index;

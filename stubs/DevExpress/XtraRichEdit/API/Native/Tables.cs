@@ -94,8 +94,6 @@ namespace DevExpress.XtraRichEdit.API.Native
 
 		public TableStyle Style { get; }
 
-		public int RowCount => data.Rows.Count;
-
 		public TableCell Cell(int row, int column) => new TableCell(document, data.Rows[row][column]);
 
 		public void SetPreferredWidth(int width, WidthType type)
@@ -135,10 +133,6 @@ namespace DevExpress.XtraRichEdit.API.Native
 		{
 			this.document = document;
 		}
-
-		public int Count => document.Model.Tables.Count;
-
-		public Table this[int index] => new Table(document, document.Model.Tables[index]);
 
 		/// <summary>Inserts a table of empty cells (one paragraph each) at the position.</summary>
 		public Table Create(DocumentPosition position, int rows, int columns, AutoFitBehaviorType autoFit)
