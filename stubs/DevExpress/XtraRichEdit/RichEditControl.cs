@@ -59,7 +59,7 @@ namespace DevExpress.XtraRichEdit
 		private readonly Dictionary<Keys, RichEditCommandId> shortcuts = new Dictionary<Keys, RichEditCommandId>();
 		private readonly HashSet<Keys> removedShortcuts = new HashSet<Keys>();
 		private string boxText = string.Empty;
-		private bool toBox, fromBox, pendingFlush, highlighting;
+		private bool toBox, fromBox, pendingFlush, pendingHighlight, highlighting;
 		private bool modified;
 
 		public RichEditControl()
@@ -72,8 +72,20 @@ namespace DevExpress.XtraRichEdit
 			document.GetSelection = () => Tuple.Create(SelectionStart, SelectionLength);
 			document.SetSelection = (start, length) => Select(start, length);
 			document.RawModel.Changed += OnModelChanged;
-			document.Updated += (s, e) => { if (pendingFlush) Flush(); };
-			document.HighlightApplied += (s, e) => { highlighting = true; try { Flush(); } finally { highlighting = false; } };
+			document.Updated += (s, e) =>
+			{
+				if (pendingHighlight)
+					Highlight();
+				if (pendingFlush)
+					Flush();
+			};
+			document.HighlightApplied += (s, e) =>
+			{
+				if (document.Updating)
+					pendingFlush = true;
+				else
+					Flush();
+			};
 			document.BeforeExport = options => BeforeExport?.Invoke(this, new BeforeExportEventArgs(options is RtfDocumentExporterOptions ? DocumentFormat.Rtf : DocumentFormat.Html, options));
 			HideSelection = false;
 			DetectUrls = false;
@@ -218,8 +230,7 @@ namespace DevExpress.XtraRichEdit
 
 		private void OnModelChanged(object sender, EventArgs e)
 		{
-			if (!highlighting)
-				modified = true;
+			modified = true;
 			if (!fromBox)
 			{
 				if (document.Updating)
@@ -228,8 +239,28 @@ namespace DevExpress.XtraRichEdit
 					Flush();
 			}
 			ContentChanged?.Invoke(this, EventArgs.Empty);
-			if (!highlighting && !toBox)
-				GetService<ISyntaxHighlightService>()?.Execute();
+			if (document.Updating)
+				pendingHighlight = true;
+			else
+				Highlight();
+		}
+
+		/// <summary>Runs the syntax highlight service (if one is registered) over the changed text.</summary>
+		private void Highlight()
+		{
+			pendingHighlight = false;
+			var service = GetService<ISyntaxHighlightService>();
+			if (service == null || highlighting)
+				return;
+			highlighting = true;
+			try
+			{
+				service.Execute();
+			}
+			finally
+			{
+				highlighting = false;
+			}
 		}
 
 		/// <summary>Writes the model into the box, keeping the selection.</summary>
