@@ -51,6 +51,9 @@ namespace DevExpress.XtraRichEdit.Internal
 			return i + 1;
 		}
 
+		/// <summary>Mono's rich text box does not read pictures; it shows a placeholder character instead.</summary>
+		private static readonly bool MonoBox = Type.GetType("Mono.Runtime") != null;
+
 		private static int Twips(float? documents) => (int)Math.Round((documents ?? 0) * 1440f / 300f);
 
 		private string Write()
@@ -64,6 +67,9 @@ namespace DevExpress.XtraRichEdit.Internal
 				var pf = doc.Elems[end].Para ?? new ParaFmt();
 				doc.TableOf(start, out Span cell);
 				var tableRow = cell == null ? null : doc.Tables.SelectMany(t => t.Rows).First(r => r.Contains(cell));
+				// A rich text box shows the cells as paragraphs (not every box reads RTF tables).
+				if (display)
+					cell = null;
 				if (cell != null && tableRow[0] == cell)
 				{
 					body.Append("\\trowd");
@@ -186,8 +192,10 @@ namespace DevExpress.XtraRichEdit.Internal
 					WriteFormat(f);
 					current = f;
 				}
-				if (e.Image != null)
+				if (e.Image != null && (!display || !MonoBox) && e.Image.Image != null)
 					WritePicture(e.Image);
+				else if (e.Image != null)
+					body.Append("\\u-4?");
 				else
 					body.Append(EscapeChar(e.Ch));
 			}
