@@ -121,9 +121,18 @@ namespace DevExpress.XtraRichEdit
 		/// <summary>The spell checker that checks the text as it is typed (null for none).</summary>
 		public XtraSpellChecker.ISpellChecker SpellChecker { get; set; }
 
-		public float DpiX => DeviceDpi;
+		public float DpiX => Dpi(g => g.DpiX);
 
-		public float DpiY => DeviceDpi;
+		public float DpiY => Dpi(g => g.DpiY);
+
+		/// <summary>The screen resolution the control draws with (96 before it has a window).</summary>
+		private float Dpi(Func<Graphics, float> read)
+		{
+			if (!IsHandleCreated)
+				return 96f;
+			using (var graphics = CreateGraphics())
+				return read(graphics);
+		}
 
 		/// <summary>The document's plain text (paragraphs separated by CR LF).</summary>
 		public new string Text
