@@ -20,7 +20,7 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Controls.Dashboard.DataSource;
-using Application = OblaTec.BW2Browser.Forms.Application;
+using Application = OblaTec.BW2Browser.Application;
 using ToolBar = OblaTec.BW2Browser.Controls.ToolBar;
 
 namespace Nortavex.Controls.Dashboard
@@ -54,7 +54,7 @@ namespace Nortavex.Controls.Dashboard
             {
                 _filterToolbar.Visible = false;
                 _filterToolbar.IgnoreRefresh = true;
-                _filterToolbar.BorderStyle = ToolBarBorderStyle.SingleThinColor;
+                _filterToolbar.BorderStyle = ToolBarBorderStyle.None;
                 _filterToolbar.Size = new Size(0, Application.CurrentStyle.Metrics.BarHeight);
                 _filterToolbar.VisibilityChanged += _filterToolbar_VisibilityChanged;
                 _filterToolbar.SelectedFilterChanged += _filterToolbar_SelectedFilterChanged;
@@ -527,7 +527,7 @@ namespace Nortavex.Controls.Dashboard
                 // width measured from the text.
                 if (tb.get_Exists(CubeLastRefreshLabel))
                 {
-                    tb.get_Item(CubeLastRefreshLabel).SetCaptionKey(_CubeLastRefreshText);
+                    tb[CubeLastRefreshLabel].SetCaptionKey(_CubeLastRefreshText);
                 }
                 else
                 {
@@ -649,14 +649,14 @@ namespace Nortavex.Controls.Dashboard
 
             public bool IsEnabled
             {
-                get { return Convert.ToBoolean(get_Argument("IsEnabled")); }
-                set { set_Argument("IsEnabled", value); }
+                get { return Convert.ToBoolean(this["IsEnabled"]); }
+                set { this["IsEnabled"] = value; }
             }
 
             public string Key
             {
-                get { return Convert.ToString(get_Argument("Key")); }
-                set { set_Argument("Key", value); }
+                get { return Convert.ToString(this["Key"]); }
+                set { this["Key"] = value; }
             }
         }
 
@@ -665,8 +665,8 @@ namespace Nortavex.Controls.Dashboard
             public LoadingDefinition() : base("LoadingDefinition", null) { }
             public string DefinitionXml
             {
-                get { return Convert.ToString(get_Argument("DefinitionXml")); }
-                set { set_Argument("DefinitionXml", value); }
+                get { return Convert.ToString(this["DefinitionXml"]); }
+                set { this["DefinitionXml"] = value; }
             }
         }
         
@@ -676,20 +676,20 @@ namespace Nortavex.Controls.Dashboard
 
             public QueryDefinition.IFilters Filters
             {
-                get { return get_Argument("Filters") as QueryDefinition.IFilters; }
-                set { set_Argument("Filters", value); }
+                get { return this["Filters"] as QueryDefinition.IFilters; }
+                set { this["Filters"] = value; }
             }
 
             public string DataSourceName
             {
-                get { return Convert.ToString(get_Argument("DataSourceName")); }
-                set { set_Argument("DataSourceName", value); }
+                get { return Convert.ToString(this["DataSourceName"]); }
+                set { this["DataSourceName"] = value; }
             }
 
             public QueryDefinition QueryDefinition
             {
-                get { return get_Argument("QueryDefinition") as QueryDefinition; }
-                set { set_Argument("QueryDefinition", value); }
+                get { return this["QueryDefinition"] as QueryDefinition; }
+                set { this["QueryDefinition"] = value; }
             }
         }
     }

@@ -51,7 +51,7 @@ namespace Nortavex.Controls.Dashboard
 			base.OnCreate();
 			// The definition property is registered before any load, since LoadDashboardDefinition
 			// writes into it.
-			base.Properties.Add("Dashboard_DefinitionXML", BusinessProperty.BusinessPropertyDataTypeEnum.Blob, serverOnly: true, PropertyInfo.ContentType.Blob);
+			base.Properties.Add("Dashboard_DefinitionXML", BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, serverOnly: true, PropertyInfo.ContentType.ctNormal);
 			// An ID of zero is taken as a new, unsaved item, which has no default dashboard to
 			// load yet.
 			if (base.ID != 0)
@@ -71,7 +71,7 @@ namespace Nortavex.Controls.Dashboard
 				base.Host.ToolBar.Visible = false;
 				base.Host.StatusBar.Visible = false;
 				base.Host.get_Container("Settings").Visible = false;
-				((DashboardControl)(object)base.Host.get_Control("DashboardControl1")).OnFillToolbar += DashboardView_OnFillToolbar;
+				((DashboardControl)(object)base.Host["DashboardControl1"]).OnFillToolbar += DashboardView_OnFillToolbar;
 			}
 			else
 			{
@@ -104,7 +104,7 @@ namespace Nortavex.Controls.Dashboard
 			{
 				return;
 			}
-			MessageBoxButton Button2 = MessageBoxButton.Ok;
+			MessageBoxButton Button2 = MessageBoxButton.OK;
 			string SQLFilter = string.Empty;
 			// With a business object configured, the browse list only offers dashboards bound to
 			// it; zero shows all.
@@ -115,7 +115,7 @@ namespace Nortavex.Controls.Dashboard
 			// The currently loaded dashboard is passed in as the preselected entry.
 			long num = Browse("8c15c8ac-65dc-43c3-943b-7e4c10e9b59d", m_LoadedDashboardId, SQLFilter, null, ref Button2);
 			// Cancelling or choosing nothing leaves the current dashboard loaded.
-			if (Button2 == MessageBoxButton.Ok && num != 0L)
+			if (Button2 == MessageBoxButton.OK && num != 0L)
 			{
 				LoadDashboardDefinition(num);
 			}

@@ -11,7 +11,6 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using Nortavex.BW2Client.Extensions;
 using DevExpress.XtraLayout.Customization;
-using DevExpress.XtraBars.Docking2010;
 
 namespace Nortavex.Controls.Explorer
 {

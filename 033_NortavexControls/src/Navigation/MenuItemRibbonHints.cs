@@ -28,7 +28,7 @@ namespace Nortavex.Controls.Navigation
         {
             m_AllowMinimize = true;
             m_AllowReduce = true;
-            string customData = mi.get_CustomData("RibbonProperties") as string;
+            string customData = mi["RibbonProperties"] as string;
             if (!string.IsNullOrEmpty(customData))
             {
                 // Empty segments from doubled or trailing ';' are dropped; a repeated key keeps
@@ -68,7 +68,7 @@ namespace Nortavex.Controls.Navigation
         // Static methods
         public static MenuItemRibbonHints GetRibbonHints(MenuItem mi)
         {
-            string customData = mi.get_CustomData("RibbonProperties") as string;
+            string customData = mi["RibbonProperties"] as string;
             if (!string.IsNullOrEmpty(customData))
             {
                 return new MenuItemRibbonHints(mi);
@@ -77,7 +77,7 @@ namespace Nortavex.Controls.Navigation
         }
         public static bool HasRibbonHints(MenuItem mi)
         {
-            string customData = mi.get_CustomData("RibbonProperties") as string;
+            string customData = mi["RibbonProperties"] as string;
             return !string.IsNullOrEmpty(customData);
         }
     }

@@ -589,13 +589,13 @@ namespace Nortavex.Controls.Navigation
                   {
                     // Each entry of a "New" drop-down becomes its own button in the "New" group,
                     // tied back to the drop-down so a click passes through it.
-                    itm.set_CustomData("RibbonProperties", "minimize=0;group=New;groupText=New");
+                    itm["RibbonProperties"] = "minimize=0;group=New;groupText=New";
                     ((PageGroupElement)re).Add(Item.Key, itm, dditem);
                   }
                 }
                 else
                 {
-                  Item.set_CustomData("RibbonProperties", "minimize=0;reduce=0;group=New;groupText=New");
+                  Item["RibbonProperties"] = "minimize=0;reduce=0;group=New;groupText=New";
                   re.Add(Item.Key, Item);
                 }
               }
@@ -606,7 +606,7 @@ namespace Nortavex.Controls.Navigation
               if (Item.Enabled)
               {
                 re = new PageGroupElement(m_RibbonControl, m_MenuItems);
-                Item.set_CustomData("RibbonProperties", "minimize=0;reduce=0;group=ReadUnread;groupText=GridEnableMarkAsReadUnread");
+                Item["RibbonProperties"] = "minimize=0;reduce=0;group=ReadUnread;groupText=GridEnableMarkAsReadUnread";
                 re.Add(Item.Key, Item);
               }
               break;
@@ -616,7 +616,7 @@ namespace Nortavex.Controls.Navigation
               if (Item.Enabled)
               {
                 re = new PageGroupElement(m_RibbonControl, m_MenuItems);
-                Item.set_CustomData("RibbonProperties", "minimize=0;reduce=0;group=Delete;groupText=Delete");
+                Item["RibbonProperties"] = "minimize=0;reduce=0;group=Delete;groupText=Delete";
                 re.Add(Item.Key, Item);
               }
               break;

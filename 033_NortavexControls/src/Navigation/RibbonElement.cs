@@ -114,7 +114,7 @@ namespace Nortavex.Controls.Navigation
 
         protected System.Drawing.Bitmap ResolvePicture(string name, System.Drawing.Size size)
         {
-            return Portal.CurrentInstance.Images.GetImage(name, size, ImageCache.MatchingRule.SameMinSize);
+            return Portal.CurrentInstance.Images.GetImage(name, size, ImageCache.MatchingRule.BestMatch);
         }
 
         protected string GetTranslation(string key)

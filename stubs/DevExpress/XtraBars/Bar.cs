@@ -73,7 +73,7 @@ namespace DevExpress.XtraBars
             return ItemLinks.Add(item);
         }
 
-        public void AddItems(BarItem[] items)
+        public void AddItems(params BarItem[] items)
         {
             ItemLinks.AddRange(items);
         }

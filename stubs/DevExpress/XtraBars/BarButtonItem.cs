@@ -1,9 +1,14 @@
 // Stand-in for DevExpress.XtraBars.BarButtonItem (no registry serves DevExpress): a bar item
-// shown as a button.
+// shown as a button; as a check button it stays pressed (Down) until clicked again, and with a
+// drop-down style its drop-down part opens DropDownControl.
+using System;
+
 namespace DevExpress.XtraBars
 {
     public class BarButtonItem : BarItem
     {
+        private bool down;
+
         public BarButtonItem()
         {
         }
@@ -12,5 +17,57 @@ namespace DevExpress.XtraBars
             : base(manager, caption)
         {
         }
+
+        public BarButtonItem(BarManager manager, string caption, int imageIndex)
+            : base(manager, caption)
+        {
+            ImageIndex = imageIndex;
+        }
+
+        public event ItemClickEventHandler DownChanged;
+
+        public BarButtonStyle ButtonStyle { get; set; }
+
+        public bool DropDownEnabled { get; set; } = true;
+
+        public bool ActAsDropDown { get; set; }
+
+        /// <summary>The index of the item's image in the bar manager's images.</summary>
+        public int ImageIndex { get; set; } = -1;
+
+        public PopupControlContainer DropDownControl { get; set; }
+
+        /// <summary>Pressed (check buttons).</summary>
+        public bool Down
+        {
+            get => down;
+            set
+            {
+                if (down == value)
+                {
+                    return;
+                }
+
+                down = value;
+                UpdateLinks();
+                DownChanged?.Invoke(this, new ItemClickEventArgs(this));
+            }
+        }
+
+        internal override void OnClick()
+        {
+            if (ButtonStyle == BarButtonStyle.Check || ButtonStyle == BarButtonStyle.CheckDropDown)
+            {
+                Down = !Down;
+            }
+        }
+    }
+
+    public enum BarButtonStyle
+    {
+        Default,
+        DropDown,
+        Check,
+        CheckDropDown,
     }
 }

@@ -39,6 +39,15 @@ namespace DevExpress.XtraBars
 
         public RepositoryItem Edit { get; set; }
 
+        /// <summary>The width of the editor in a bar (0: its own width).</summary>
+        public int EditWidth { get; set; }
+
+        public int Width
+        {
+            get => EditWidth;
+            set => EditWidth = value;
+        }
+
         /// <summary>The editor takes the width the other links leave.</summary>
         public bool AutoFillWidth { get; set; }
     }

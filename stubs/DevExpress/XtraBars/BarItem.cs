@@ -6,6 +6,7 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
+using DevExpress.Utils;
 
 namespace DevExpress.XtraBars
 {
@@ -77,6 +78,13 @@ namespace DevExpress.XtraBars
 
         public BarItemImageOptions ImageOptions { get; } = new BarItemImageOptions();
 
+        public DefaultBoolean AllowHtmlText { get; set; } = DefaultBoolean.Default;
+
+        public BarItemPaintStyle PaintStyle { get; set; }
+
+        /// <summary>The look of the item's links in each state.</summary>
+        public BarItemAppearances ItemAppearance { get; } = new BarItemAppearances();
+
         public Image Glyph
         {
             get => ImageOptions.Image;
@@ -135,6 +143,25 @@ namespace DevExpress.XtraBars
 
             base.Dispose(disposing);
         }
+    }
+
+    public enum BarItemPaintStyle
+    {
+        Standard,
+        Caption,
+        CaptionInMenu,
+        CaptionGlyph,
+    }
+
+    public class BarItemAppearances
+    {
+        public AppearanceObject Normal { get; } = new AppearanceObject();
+
+        public AppearanceObject Hovered { get; } = new AppearanceObject();
+
+        public AppearanceObject Pressed { get; } = new AppearanceObject();
+
+        public AppearanceObject Disabled { get; } = new AppearanceObject();
     }
 
     /// <summary>The links of one item (BarItem.Links).</summary>

@@ -2,7 +2,7 @@
 // a bar item is shown (a ribbon group, a bar, a popup menu, the quick access toolbar).
 namespace DevExpress.XtraBars
 {
-    public class BarItemLink
+    public class BarItemLink : System.IDisposable
     {
         private string caption;
 
@@ -31,6 +31,15 @@ namespace DevExpress.XtraBars
         public bool BeginGroup { get; set; }
 
         public bool Visible { get; set; } = true;
+
+        /// <summary>The item is a checked check item or a pressed button.</summary>
+        public bool IsChecked => Item is BarCheckItem check ? check.Checked : Item is BarButtonItem button && button.Down;
+
+        /// <summary>Removes the link from its collection.</summary>
+        public void Dispose()
+        {
+            Links?.Remove(this);
+        }
     }
 
     public class BarButtonItemLink : BarItemLink
@@ -39,5 +48,9 @@ namespace DevExpress.XtraBars
             : base(item, links)
         {
         }
+
+        /// <summary>The link shows a drop-down part that can be pressed.</summary>
+        public bool CanPressDropDownButton => Item is BarButtonItem button && button.DropDownEnabled
+            && (button.ButtonStyle == BarButtonStyle.DropDown || button.ButtonStyle == BarButtonStyle.CheckDropDown);
     }
 }

@@ -1,6 +1,7 @@
 // Stand-in helper (no registry serves DevExpress): makes the WinForms tool strip item that shows
 // a bar item link in a bar, popup menu or ribbon toolbar; a sub item becomes a drop-down of its
 // own links, a check item a checkable item, an edit item a combo box or label.
+using System.Drawing;
 using System.Windows.Forms;
 using DevExpress.XtraEditors.Repository;
 
@@ -22,19 +23,38 @@ namespace DevExpress.XtraBars
             {
                 result = new ToolStripLabel();
             }
+            else if (item is BarButtonItem split && split.DropDownEnabled && (split.ButtonStyle == BarButtonStyle.DropDown || split.ButtonStyle == BarButtonStyle.CheckDropDown))
+            {
+                var splitButton = new ToolStripSplitButton();
+                splitButton.ButtonClick += (s, e) => item.PerformClick();
+                splitButton.DropDownOpening += (s, e) => split.DropDownControl?.ShowPopup(splitButton);
+                splitButton.DropDownItems.Add(new ToolStripSeparator());
+                item.AddLink(() => splitButton.BackColor = split.Down ? SystemColors.GradientActiveCaption : SystemColors.Control);
+                result = splitButton;
+                return Finish(link, result);
+            }
             else
             {
                 var button = new ToolStripButton();
                 if (item is BarCheckItem check)
                 {
-                    button.CheckOnClick = false;
                     item.AddLink(() => button.Checked = check.Checked);
+                }
+                else if (item is BarButtonItem pressed)
+                {
+                    item.AddLink(() => button.Checked = pressed.Down);
                 }
 
                 result = button;
             }
 
             result.Click += (s, e) => item.PerformClick();
+            return Finish(link, result);
+        }
+
+        private static ToolStripItem Finish(BarItemLink link, ToolStripItem result)
+        {
+            var item = link.Item;
             item.AddLink(() =>
             {
                 result.Text = link.Caption;
@@ -42,6 +62,10 @@ namespace DevExpress.XtraBars
                 result.ToolTipText = item.Hint;
                 result.Enabled = item.Enabled;
                 result.Visible = item.IsVisible && link.Visible;
+                if (!item.ItemAppearance.Normal.ForeColor.IsEmpty)
+                {
+                    result.ForeColor = item.ItemAppearance.Normal.ForeColor;
+                }
             });
             return result;
         }

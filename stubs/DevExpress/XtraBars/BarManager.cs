@@ -53,6 +53,8 @@ namespace DevExpress.XtraBars
 
         public bool AllowShowToolbarsPopup { get; set; } = true;
 
+        public bool ShowCloseButton { get; set; }
+
         public bool IsUpdateLocked => updateLevel > 0;
 
         /// <summary>The control the bars are docked into.</summary>
@@ -203,10 +205,16 @@ namespace DevExpress.XtraBars
             item.ItemClick += OnItemClick;
         }
 
+        /// <summary>An item taken from the manager loses its links.</summary>
         protected override void RemoveItem(int index)
         {
-            this[index].ItemClick -= OnItemClick;
+            var item = this[index];
+            item.ItemClick -= OnItemClick;
             base.RemoveItem(index);
+            while (item.Links.Count > 0)
+            {
+                item.Links[0].Dispose();
+            }
         }
 
         protected override void ClearItems()

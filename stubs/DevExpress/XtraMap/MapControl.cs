@@ -39,7 +39,7 @@ namespace DevExpress.XtraMap
 
         public double MaxZoomLevel { get; set; } = 20;
 
-        public object ToolTipController { get; set; }
+        public DevExpress.Utils.ToolTipController ToolTipController { get; set; }
 
         public GeoPoint CenterPoint
         {

@@ -176,7 +176,7 @@ namespace DevExpress.XtraScheduler
 
         public UserLookAndFeel LookAndFeel { get; } = new UserLookAndFeel();
 
-        public object ToolTipController { get; set; }
+        public DevExpress.Utils.ToolTipController ToolTipController { get; set; }
 
         public SchedulerOptionsView OptionsView { get; } = new SchedulerOptionsView();
 

@@ -67,6 +67,17 @@ namespace DevExpress.XtraBars.Docking
             return panel;
         }
 
+        /// <summary>Removes and disposes every panel.</summary>
+        public void Clear()
+        {
+            foreach (var panel in panels.ToArray())
+            {
+                panel.Dispose();
+            }
+
+            panels.Clear();
+        }
+
         public void BeginInit()
         {
         }

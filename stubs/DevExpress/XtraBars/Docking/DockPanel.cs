@@ -39,6 +39,9 @@ namespace DevExpress.XtraBars.Docking
 
         public event VisibilityChangedEventHandler VisibilityChanged;
 
+        /// <summary>Raised when the panel is closed (hidden).</summary>
+        public event DockPanelEventHandler ClosedPanel;
+
         public DockManager Manager { get; internal set; }
 
         public Guid ID { get; set; } = Guid.NewGuid();
@@ -98,6 +101,10 @@ namespace DevExpress.XtraBars.Docking
                 visibility = value;
                 Visible = value != DockVisibility.Hidden;
                 VisibilityChanged?.Invoke(this, new VisibilityChangedEventArgs(this, value));
+                if (value == DockVisibility.Hidden)
+                {
+                    ClosedPanel?.Invoke(this, new DockPanelEventArgs(this));
+                }
             }
         }
 
@@ -185,6 +192,18 @@ namespace DevExpress.XtraBars.Docking
         public bool ShowMaximizeButton { get; set; } = true;
 
         public bool ShowAutoHideButton { get; set; } = true;
+    }
+
+    public delegate void DockPanelEventHandler(object sender, DockPanelEventArgs e);
+
+    public class DockPanelEventArgs : EventArgs
+    {
+        public DockPanelEventArgs(DockPanel panel)
+        {
+            Panel = panel;
+        }
+
+        public DockPanel Panel { get; }
     }
 
     public delegate void VisibilityChangedEventHandler(object sender, VisibilityChangedEventArgs e);

@@ -119,7 +119,7 @@ namespace DevExpress.XtraBars.Navigation
                 {
                     DisplayStyle = ViewMode == OfficeNavigationBarViewMode.Image ? ToolStripItemDisplayStyle.Image : ToolStripItemDisplayStyle.ImageAndText,
                     Checked = AllowItemSelection && client.ActiveGroup == group,
-                    Tag = new NavigationBarItem { Text = group.Caption },
+                    Tag = new NavigationBarItem { Text = group.Caption, Selecting = () => client.ActiveGroup = current },
                 };
                 button.Click += (s, e) => client.ActiveGroup = current;
                 button.MouseEnter += (s, e) =>
@@ -173,7 +173,15 @@ namespace DevExpress.XtraBars.Navigation
 
     public class NavigationBarItem
     {
+        internal System.Action Selecting { get; set; }
+
         public string Text { get; set; }
+
+        /// <summary>Makes the item's group the active one.</summary>
+        public void Select()
+        {
+            Selecting?.Invoke();
+        }
     }
 
     /// <summary>Turns the peek form of a navigation bar on and off.</summary>

@@ -33,10 +33,24 @@ namespace DevExpress.XtraBars.Ribbon
             }
         }
 
+        public void AddRange(BarItem[] items)
+        {
+            foreach (var item in items)
+            {
+                Add(item);
+            }
+        }
+
+        /// <summary>An item taken from the ribbon loses its links.</summary>
         protected override void RemoveItem(int index)
         {
-            this[index].ItemClick -= OnItemClick;
+            var item = this[index];
+            item.ItemClick -= OnItemClick;
             base.RemoveItem(index);
+            while (item.Links.Count > 0)
+            {
+                item.Links[0].Dispose();
+            }
         }
 
         protected override void ClearItems()

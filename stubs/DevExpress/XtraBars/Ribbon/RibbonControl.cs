@@ -17,11 +17,13 @@ namespace DevExpress.XtraBars.Ribbon
     {
         private const int RibbonHeight = 124;
         private const int MinimizedHeight = 48;
+        private const int SimplifiedHeight = 80;
 
         private readonly TabControl tabs;
         private readonly ToolStrip toolStrip;
         private RibbonViewInfo viewInfo;
         private bool minimized;
+        private CommandLayout commandLayout = CommandLayout.Classic;
 
         public RibbonControl()
         {
@@ -54,6 +56,11 @@ namespace DevExpress.XtraBars.Ribbon
 
         public event CustomizationFormShowingEventHandler CustomizationFormShowing;
 
+        /// <summary>Raised after a link of the ribbon or its status bar is drawn, to draw over it.</summary>
+        public event RibbonItemCustomDrawEventHandler CustomDrawItem;
+
+        public event EventHandler CommandLayoutChanged;
+
         public RibbonBarItems Items { get; }
 
         public RibbonBarManager Manager { get; } = new RibbonBarManager();
@@ -72,6 +79,34 @@ namespace DevExpress.XtraBars.Ribbon
         public BarItem ExpandCollapseItem { get; }
 
         public int MaxItemId { get; set; }
+
+        public bool AllowMinimizeRibbon { get; set; } = true;
+
+        public bool AllowCustomization { get; set; }
+
+        public DefaultBoolean ShowExpandCollapseButton { get; set; } = DefaultBoolean.Default;
+
+        public BarAndDockingController Controller { get; set; }
+
+        /// <summary>The search box item of the ribbon.</summary>
+        public BarEditItem SearchEditItem { get; } = new BarEditItem { Caption = "Search" };
+
+        /// <summary>Classic (large buttons) or simplified (one row).</summary>
+        public CommandLayout CommandLayout
+        {
+            get => commandLayout;
+            set
+            {
+                if (commandLayout == value)
+                {
+                    return;
+                }
+
+                commandLayout = value;
+                Height = minimized ? MinimizedHeight : value == CommandLayout.Simplified ? SimplifiedHeight : RibbonHeight;
+                CommandLayoutChanged?.Invoke(this, EventArgs.Empty);
+            }
+        }
 
         public bool AutoSizeItems { get; set; } = true;
 
@@ -172,6 +207,22 @@ namespace DevExpress.XtraBars.Ribbon
             }
         }
 
+        /// <summary>Raises CustomDrawItem for a link drawn in the item's bounds.</summary>
+        internal void RaiseCustomDrawItem(BarItemLink link, ToolStripItem toolItem, PaintEventArgs e)
+        {
+            if (CustomDrawItem == null)
+            {
+                return;
+            }
+
+            var bounds = new System.Drawing.Rectangle(System.Drawing.Point.Empty, toolItem.Size);
+            var dropDown = toolItem is ToolStripSplitButton split ? split.DropDownButtonBounds : System.Drawing.Rectangle.Empty;
+            var hit = toolItem.Owner == null ? System.Drawing.Point.Empty : toolItem.Owner.PointToClient(MousePosition);
+            hit = toolItem.Bounds.Contains(hit) ? new System.Drawing.Point(hit.X - toolItem.Bounds.X, hit.Y - toolItem.Bounds.Y) : System.Drawing.Point.Empty;
+            var info = new RibbonItemViewInfo(link) { ViewInfo = new RibbonItemOwnerViewInfo(hit) };
+            CustomDrawItem(this, new RibbonItemCustomDrawEventArgs(info, bounds, dropDown, new DevExpress.Utils.Drawing.GraphicsCache(e.Graphics), toolItem));
+        }
+
         internal void OnItemClick(BarItem item)
         {
             ItemClick?.Invoke(this, new ItemClickEventArgs(item));
@@ -229,6 +280,55 @@ namespace DevExpress.XtraBars.Ribbon
                 var menuItem = BarItemMenu.CreateToolStripItem(links[i], RepositoryItems);
                 menuItem.Alignment = alignment;
                 toolStrip.Items.Add(menuItem);
+            }
+        }
+    }
+
+    public enum CommandLayout
+    {
+        Classic,
+        Simplified,
+    }
+
+    public delegate void RibbonItemCustomDrawEventHandler(object sender, RibbonItemCustomDrawEventArgs e);
+
+    /// <summary>A link just drawn: its bounds (and its drop-down part's), to draw over.</summary>
+    public class RibbonItemCustomDrawEventArgs : EventArgs
+    {
+        private readonly ToolStripItem toolItem;
+
+        internal RibbonItemCustomDrawEventArgs(RibbonItemViewInfo info, System.Drawing.Rectangle bounds, System.Drawing.Rectangle dropDownBounds, DevExpress.Utils.Drawing.GraphicsCache cache, ToolStripItem toolItem)
+        {
+            RibbonItemInfo = info;
+            Bounds = bounds;
+            DropDownBounds = dropDownBounds;
+            Cache = cache;
+            this.toolItem = toolItem;
+        }
+
+        public RibbonItemViewInfo RibbonItemInfo { get; }
+
+        public System.Drawing.Rectangle Bounds { get; }
+
+        public System.Drawing.Rectangle DropDownBounds { get; }
+
+        public DevExpress.Utils.Drawing.GraphicsCache Cache { get; }
+
+        public bool Handled { get; set; }
+
+        /// <summary>Draws the link's caption again over what the handler drew.</summary>
+        public void DrawText()
+        {
+            var image = toolItem.Image == null ? 0 : toolItem.Image.Width + 4;
+            TextRenderer.DrawText(Cache.Graphics, toolItem.Text, toolItem.Font, new System.Drawing.Rectangle(Bounds.X + 3 + image, Bounds.Y, Bounds.Width - DropDownBounds.Width - image - 3, Bounds.Height), toolItem.ForeColor, TextFormatFlags.VerticalCenter | TextFormatFlags.EndEllipsis);
+        }
+
+        /// <summary>Draws the link's image again over what the handler drew.</summary>
+        public void DrawGlyph()
+        {
+            if (toolItem.Image != null)
+            {
+                Cache.Graphics.DrawImage(toolItem.Image, Bounds.X + 3, Bounds.Y + (Bounds.Height - toolItem.Image.Height) / 2);
             }
         }
     }

@@ -4,7 +4,7 @@ using System.Windows.Forms;
 
 namespace DevExpress.XtraBars.Ribbon
 {
-    public class RibbonPage
+    public class RibbonPage : System.ComponentModel.Component
     {
         private readonly FlowLayoutPanel groups;
 
@@ -18,7 +18,7 @@ namespace DevExpress.XtraBars.Ribbon
             TabPage = new TabPage(text) { Padding = new Padding(0) };
             groups = new FlowLayoutPanel { Dock = DockStyle.Fill, WrapContents = false, Margin = new Padding(0) };
             TabPage.Controls.Add(groups);
-            Groups = new RibbonPageGroupCollection(ShowGroups);
+            Groups = new RibbonPageGroupCollection(this, ShowGroups);
         }
 
         public string Name { get; set; }
@@ -58,6 +58,16 @@ namespace DevExpress.XtraBars.Ribbon
             }
 
             return null;
+        }
+
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing)
+            {
+                TabPage.Dispose();
+            }
+
+            base.Dispose(disposing);
         }
 
         private void ShowGroups()

@@ -8,7 +8,7 @@ using DevExpress.XtraBars.Ribbon.Drawing;
 
 namespace DevExpress.XtraBars.Ribbon
 {
-    public class RibbonPageGroup
+    public class RibbonPageGroup : System.ComponentModel.Component
     {
         private const int ButtonHeight = 72;
         private const int ButtonMinWidth = 64;
@@ -27,10 +27,13 @@ namespace DevExpress.XtraBars.Ribbon
             buttons = new FlowLayoutPanel { AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, WrapContents = false, Location = new Point(2, 2), Margin = new Padding(0) };
             Panel.Controls.Add(buttons);
             Panel.Paint += (s, e) => RibbonPageGroupPainter.Draw(e.Graphics, Panel.ClientRectangle, Text, Panel.Font);
-            ItemLinks = new RibbonPageGroupItemLinkCollection(e => ShowLinks());
+            ItemLinks = new RibbonPageGroupItemLinkCollection(this, e => ShowLinks());
         }
 
         public string Name { get; set; }
+
+        /// <summary>The page that holds the group.</summary>
+        public RibbonPage Page { get; internal set; }
 
         public string Text { get; set; }
 
@@ -102,9 +105,12 @@ namespace DevExpress.XtraBars.Ribbon
     /// <summary>The links of a ribbon page group.</summary>
     public class RibbonPageGroupItemLinkCollection : BarItemLinkCollection
     {
-        internal RibbonPageGroupItemLinkCollection(System.Action<System.ComponentModel.CollectionChangeEventArgs> changed)
+        internal RibbonPageGroupItemLinkCollection(RibbonPageGroup pageGroup, System.Action<System.ComponentModel.CollectionChangeEventArgs> changed)
             : base(null, changed)
         {
+            PageGroup = pageGroup;
         }
+
+        public RibbonPageGroup PageGroup { get; }
     }
 }

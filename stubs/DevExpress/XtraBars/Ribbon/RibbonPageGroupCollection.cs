@@ -8,10 +8,12 @@ namespace DevExpress.XtraBars.Ribbon
 {
     public class RibbonPageGroupCollection : Collection<RibbonPageGroup>
     {
+        private readonly RibbonPage page;
         private readonly Action changed;
 
-        internal RibbonPageGroupCollection(Action changed)
+        internal RibbonPageGroupCollection(RibbonPage page, Action changed)
         {
+            this.page = page;
             this.changed = changed;
         }
 
@@ -26,11 +28,13 @@ namespace DevExpress.XtraBars.Ribbon
         protected override void InsertItem(int index, RibbonPageGroup item)
         {
             base.InsertItem(index, item);
+            item.Page = page;
             changed();
         }
 
         protected override void RemoveItem(int index)
         {
+            this[index].Page = null;
             base.RemoveItem(index);
             changed();
         }

@@ -1,6 +1,8 @@
 // Stand-in for DevExpress.XtraBars.Ribbon.RibbonStatusBar (no registry serves DevExpress): a
-// WinForms StatusStrip. A static item is a status label; an edit item with a marquee progress
-// bar is a running ToolStripProgressBar, which with AutoFillWidth takes the width left over.
+// WinForms StatusStrip, shown again after each change of its links. A static item is a status
+// label; an edit item with a marquee progress bar is a running ToolStripProgressBar, which with
+// AutoFillWidth takes the width left over; other items are buttons (split buttons with a
+// drop-down style), which the ribbon's CustomDrawItem may draw over.
 using System.Drawing;
 using System.Windows.Forms;
 using DevExpress.XtraEditors.Repository;
@@ -9,19 +11,56 @@ namespace DevExpress.XtraBars.Ribbon
 {
     public class RibbonStatusBar : StatusStrip
     {
+        private RibbonControl ribbon;
+
         public RibbonStatusBar()
         {
             Dock = DockStyle.Bottom;
             SizingGrip = false;
-            ItemLinks = new BarItemLinkCollection(link => AddLink(link.Item));
+            ItemLinks = new BarItemLinkCollection(null, e => ShowLinks());
         }
 
-        public RibbonControl Ribbon { get; set; }
+        /// <summary>The ribbon the status bar belongs to; it becomes the ribbon's StatusBar.</summary>
+        public RibbonControl Ribbon
+        {
+            get => ribbon;
+            set
+            {
+                ribbon = value;
+                if (value != null)
+                {
+                    value.StatusBar = this;
+                }
+            }
+        }
 
         public BarItemLinkCollection ItemLinks { get; }
 
-        private void AddLink(BarItem item)
+        protected override void OnSizeChanged(System.EventArgs e)
         {
+            base.OnSizeChanged(e);
+            FitFillItems();
+        }
+
+        private void ShowLinks()
+        {
+            foreach (ToolStripItem old in Items)
+            {
+                old.Dispose();
+            }
+
+            Items.Clear();
+            for (var i = 0; i < ItemLinks.Count; i++)
+            {
+                Items.Add(CreateItem(ItemLinks[i]));
+            }
+
+            FitFillItems();
+        }
+
+        private ToolStripItem CreateItem(BarItemLink barLink)
+        {
+            var item = barLink.Item;
             ToolStripItem link;
             if (item is BarEditItem editItem && editItem.Edit is RepositoryItemMarqueeProgressBar progress)
             {
@@ -33,39 +72,39 @@ namespace DevExpress.XtraBars.Ribbon
 
                 link = bar;
             }
-            else
+            else if (item is BarStaticItem staticItem)
             {
                 var label = new ToolStripStatusLabel();
-                if (item is BarStaticItem staticItem)
-                {
-                    label.TextAlign = staticItem.TextAlignment == StringAlignment.Far ? ContentAlignment.MiddleRight
-                        : staticItem.TextAlignment == StringAlignment.Center ? ContentAlignment.MiddleCenter
-                        : ContentAlignment.MiddleLeft;
-                }
-
+                label.TextAlign = staticItem.TextAlignment == StringAlignment.Far ? ContentAlignment.MiddleRight
+                    : staticItem.TextAlignment == StringAlignment.Center ? ContentAlignment.MiddleCenter
+                    : ContentAlignment.MiddleLeft;
                 label.Click += (s, e) => item.PerformClick();
                 link = label;
+            }
+            else
+            {
+                link = BarItemMenu.CreateToolStripItem(barLink);
+                link.Paint += (s, e) => ribbon?.RaiseCustomDrawItem(barLink, link, e);
             }
 
             link.Alignment = item.Alignment == BarItemLinkAlignment.Right ? ToolStripItemAlignment.Right : ToolStripItemAlignment.Left;
             item.AddLink(() =>
             {
+                if (link.IsDisposed)
+                {
+                    return;
+                }
+
                 if (!(link is ToolStripProgressBar))
                 {
-                    link.Text = item.Caption;
+                    link.Text = barLink.Caption;
                 }
 
                 link.Enabled = item.Enabled;
                 link.Visible = item.IsVisible;
                 FitFillItems();
             });
-            Items.Add(link);
-        }
-
-        protected override void OnSizeChanged(System.EventArgs e)
-        {
-            base.OnSizeChanged(e);
-            FitFillItems();
+            return link;
         }
 
         /// <summary>Gives the AutoFillWidth items the width the other shown links leave.</summary>

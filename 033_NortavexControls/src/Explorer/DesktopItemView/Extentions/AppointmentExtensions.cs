@@ -25,7 +25,7 @@ namespace Nortavex.Controls.Explorer.DesktopItemView.Extentions
 
             // The custom field key is the property name "SourceItem"; a value of another type
             // throws InvalidCastException.
-            return (MyTimeRecordsItemInfo)appointment.CustomFields[nameof(MyTimeRecordsItemInfo.SourceItem)];
+            return (MyTimeRecordsItemInfo)appointment.CustomFields["SourceItem"];
         }
 
         /// <summary>
@@ -46,7 +46,7 @@ namespace Nortavex.Controls.Explorer.DesktopItemView.Extentions
                 throw new ArgumentNullException(nameof(item));
             }
 
-            appointment.CustomFields[nameof(MyTimeRecordsItemInfo.SourceItem)] = item;
+            appointment.CustomFields["SourceItem"] = item;
         }
     }
 }

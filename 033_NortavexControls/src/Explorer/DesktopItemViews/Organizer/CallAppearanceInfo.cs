@@ -5,6 +5,10 @@ using System.Drawing;
 
 namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer
 {
+	// The Nortavex namespace holds a TimeInterval of its own (times of day); this one is the
+	// scheduler's.
+	using TimeInterval = DevExpress.XtraScheduler.TimeInterval;
+
 	/// <summary>
 	/// Equality and hashing use only TimeInterval, so two entries with the same interval but
 	/// different colours or text count as equal.

@@ -81,6 +81,34 @@ namespace DevExpress.XtraBars.Ribbon.ViewInfo
         public BarItemLink Link { get; }
 
         public RibbonItemStyles AllowedStyles { get; set; } = RibbonItemStyles.Default;
+
+        /// <summary>The link this view info shows.</summary>
+        public BarItemLink Item => Link;
+
+        /// <summary>The view info of the bar the link stands in.</summary>
+        public RibbonItemOwnerViewInfo ViewInfo { get; set; }
+    }
+
+    /// <summary>Where the mouse is over a bar of links.</summary>
+    public class RibbonItemOwnerViewInfo
+    {
+        public RibbonItemOwnerViewInfo(System.Drawing.Point hitPoint)
+        {
+            HotObject = new RibbonHitInfo(hitPoint);
+        }
+
+        public RibbonHitInfo HotObject { get; }
+    }
+
+    public class RibbonHitInfo
+    {
+        public RibbonHitInfo(System.Drawing.Point hitPoint)
+        {
+            HitPoint = hitPoint;
+        }
+
+        /// <summary>The mouse position in the link (empty when the mouse is not over it).</summary>
+        public System.Drawing.Point HitPoint { get; }
     }
 
     public class RibbonQuickAccessToolbarViewInfo
