@@ -144,10 +144,12 @@ namespace DevExpress.XtraRichEdit.API.Native
 				Updated?.Invoke(this, EventArgs.Empty);
 		}
 
+		/// <summary>A range within the document: a range past its end is cut at the end (and is empty there).</summary>
 		public DocumentRange CreateRange(int start, int length)
 		{
-			Model.CheckRange(start, length);
-			return NewRange(start, length);
+			int size = Model.Length;
+			start = Math.Max(0, Math.Min(start, size));
+			return NewRange(start, Math.Max(0, Math.Min(length, size - start)));
 		}
 
 		public DocumentRange CreateRange(DocumentPosition start, int length) => CreateRange(start.ToInt(), length);
