@@ -216,7 +216,8 @@ namespace DevExpress.XtraRichEdit.Internal
 				char c = Elems[i].Ch;
 				if (c == ParagraphMark)
 				{
-					if (i < Elems.Count - 1)
+					// A paragraph mark that ends the range gives no line break.
+					if (i < start + length - 1)
 						sb.Append("\r\n");
 				}
 				else if (c == LineBreak)
@@ -319,7 +320,7 @@ namespace DevExpress.XtraRichEdit.Internal
 			return c;
 		}
 
-		/// <summary>The plain text: paragraphs separated by CR LF.</summary>
+		/// <summary>The plain text: paragraphs separated by CR LF (no line break after the last).</summary>
 		public string PlainText => GetText(0, Elems.Count);
 
 		public void SetPlainText(string text)
