@@ -37,6 +37,7 @@ namespace DevExpress.XtraRichEdit.Internal
 		private Encoding encoding = Encoding.GetEncoding(1252);
 		private readonly Dictionary<string, int> openBookmarks = new Dictionary<string, int>();
 		private readonly Dictionary<int, int> listIndexes = new Dictionary<int, int>();
+		private readonly Dictionary<int, bool> bulletLists = new Dictionary<int, bool>(), bulletOverrides = new Dictionary<int, bool>();
 		// Table being read: rows of cells (start positions).
 		private TableData table;
 		private List<Span> row;
@@ -78,7 +79,29 @@ namespace DevExpress.XtraRichEdit.Internal
 				}
 				if (node.Kind != RtfNodeKind.Group)
 					continue;
-				if (node.Destination == "fonttbl")
+				if (node.Destination == "listtable")
+				{
+					// The number format of each list's first level: 23 is a bullet.
+					foreach (var list in node.Children.Where(c => c.Destination == "list"))
+					{
+						var id = list.Children.FirstOrDefault(c => c.IsWord("listid"))?.Parameter;
+						var level = list.Children.FirstOrDefault(c => c.Destination == "listlevel");
+						var format = level?.Children.FirstOrDefault(c => c.IsWord("levelnfc") || c.IsWord("levelnfcn"))?.Parameter;
+						if (id.HasValue)
+							bulletLists[id.Value] = format == 23;
+					}
+				}
+				else if (node.Destination == "listoverridetable")
+				{
+					foreach (var entry in node.Children.Where(c => c.Destination == "listoverride"))
+					{
+						var id = entry.Children.FirstOrDefault(c => c.IsWord("listid"))?.Parameter;
+						var ls = entry.Children.FirstOrDefault(c => c.IsWord("ls"))?.Parameter;
+						if (id.HasValue && ls.HasValue && bulletLists.TryGetValue(id.Value, out bool bullet))
+							bulletOverrides[ls.Value] = bullet;
+					}
+				}
+				else if (node.Destination == "fonttbl")
 				{
 					foreach (var f in node.Children.Where(c => c.Kind == RtfNodeKind.Group))
 					{
@@ -270,7 +293,9 @@ namespace DevExpress.XtraRichEdit.Internal
 					{
 						if (!listIndexes.TryGetValue(p.Value, out int index))
 						{
-							doc.Lists.Add(new ListData());
+							doc.Lists.Add(bulletOverrides.TryGetValue(p.Value, out bool bullet) && bullet
+								? new ListData { Format = NumberingFormat.Bullet, Display = "\u00B7", FontName = "Symbol" }
+								: new ListData());
 							index = listIndexes[p.Value] = doc.Lists.Count - 1;
 						}
 						para.ListIndex = index;
