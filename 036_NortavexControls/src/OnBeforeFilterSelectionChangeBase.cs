@@ -12,15 +12,15 @@ namespace Nortavex.Controls
 
         public bool Cancel
         {
-            get { return System.Convert.ToBoolean(get_Argument("Cancel")); }
-            set { set_Argument("Cancel", value); }
+            get { return System.Convert.ToBoolean(this["Cancel"]); }
+            set { this["Cancel"] = value; }
         }
 
         public SimpleSQLFilter Filter
         {
             // A direct cast, so a stored value of another type throws InvalidCastException.
-            get { return (SimpleSQLFilter)get_Argument("Filter"); }
-            set { set_Argument("Filter", value); }
+            get { return (SimpleSQLFilter)this["Filter"]; }
+            set { this["Filter"] = value; }
         }
     }
 }

@@ -11,8 +11,8 @@ namespace Nortavex.Controls
 
         public string FilterIDColumn
         {
-            get { return System.Convert.ToString(get_Argument("FilterIDColumn")); }
-            set { set_Argument("FilterIDColumn", value); }
+            get { return System.Convert.ToString(this["FilterIDColumn"]); }
+            set { this["FilterIDColumn"] = value; }
         }
     }
 
@@ -25,8 +25,8 @@ namespace Nortavex.Controls
 
         public string FilterKeys
         {
-            get { return System.Convert.ToString(get_Argument("FilterKeys")); }
-            set { set_Argument("FilterKeys", value); }
+            get { return System.Convert.ToString(this["FilterKeys"]); }
+            set { this["FilterKeys"] = value; }
         }
     }
 }

@@ -11,14 +11,14 @@ namespace Nortavex.Controls
 
         public bool IsFilterMatching
         {
-            get { return System.Convert.ToBoolean(get_Argument("IsFilterMatching")); }
-            set { set_Argument("IsFilterMatching", value); }
+            get { return System.Convert.ToBoolean(this["IsFilterMatching"]); }
+            set { this["IsFilterMatching"] = value; }
         }
 
         public string Key
         {
-            get { return System.Convert.ToString(get_Argument("Key")); }
-            set { set_Argument("Key", value); }
+            get { return System.Convert.ToString(this["Key"]); }
+            set { this["Key"] = value; }
         }
     }
 }

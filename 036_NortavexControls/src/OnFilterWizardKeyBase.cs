@@ -12,8 +12,8 @@ namespace Nortavex.Controls
 
         public string FilterWizardKey
         {
-            get { return Convert.ToString(get_Argument("FilterWizardKey")); }
-            set { set_Argument("FilterWizardKey", value); }
+            get { return Convert.ToString(this["FilterWizardKey"]); }
+            set { this["FilterWizardKey"] = value; }
         }
     }
 }

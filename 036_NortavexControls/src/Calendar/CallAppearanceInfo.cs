@@ -5,6 +5,10 @@ using DevExpress.XtraScheduler;
 
 namespace Nortavex.Controls.Calendar
 {
+    // The Nortavex namespace holds a TimeInterval of its own (times of day); this one is the
+    // scheduler's.
+    using TimeInterval = DevExpress.XtraScheduler.TimeInterval;
+
     /// <summary>
     /// Identity and ordering use only TimeInterval; colours, text and indication are ignored by
     /// Equals, GetHashCode and CompareTo.

@@ -16,7 +16,7 @@ using DevExpress.Utils.Menu;
 using DevExpress.XtraScheduler;
 using DevExpress.XtraScheduler.Services;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.Activities;
+using static Nortavex.Business.Constants.Activities;
 using Nortavex.Controls.Calendar.Helpers;
 using Nortavex.Controls.DateNavigator;
 using Nortavex.Controls.Extensions;

@@ -1,5 +1,5 @@
 using System;
-using static Nortavex.Controls.CalendarControl;
+using static Nortavex.Controls.Calendar.CalendarControl;
 
 namespace Nortavex.Controls.Calendar
 {

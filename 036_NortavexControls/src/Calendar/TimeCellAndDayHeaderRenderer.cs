@@ -8,10 +8,13 @@ using DevExpress.XtraScheduler;
 using DevExpress.XtraScheduler.Drawing;
 using Nortavex.Controls.Calendar.Helpers;
 using Nortavex.Controls.DateNavigator;
-using TimeInterval = DevExpress.XtraScheduler.TimeInterval;
 
 namespace Nortavex.Controls.Calendar
 {
+    // The Nortavex namespace holds a TimeInterval of its own (times of day); this one is the
+    // scheduler's.
+    using TimeInterval = DevExpress.XtraScheduler.TimeInterval;
+
     public class TimeCellAndDayHeaderRenderer : IDisposable
     {
         /// <summary>
@@ -73,7 +76,7 @@ namespace Nortavex.Controls.Calendar
             {
                 // Only a holiday whose interval equals the header's interval exactly matches,
                 // which relies on the whole-day widening in AddTimeRange.
-                CallAppearanceInfo callAppearanceInfo = _callAppearanceInfos.Where(x => x.Indication == CalendarIndication.Holiday).FirstOrDefault(x => x.TimeInterval.Equals(header.Interval));
+                CallAppearanceInfo callAppearanceInfo = _callAppearanceInfos.Where(x => x.Indication == CalendarIndication.Holidays).FirstOrDefault(x => x.TimeInterval.Equals(header.Interval));
                 if (callAppearanceInfo != null)
                 {
                     header.Caption = string.Format("{0} ({1})", callAppearanceInfo.Text, header.Interval.Start.Date.ToShortDateString());
@@ -97,7 +100,7 @@ namespace Nortavex.Controls.Calendar
                     monthCell.Date.Month ? ColorSettings.Instance.ColorActiveCells : ColorSettings.Instance.ColorInactiveCells;
                 monthCell.Appearance.BorderColor = sortedEventColor;
 
-                CallAppearanceInfo callAppearanceInfo = _callAppearanceInfos.Where(x => x.Indication == CalendarIndication.Holiday)
+                CallAppearanceInfo callAppearanceInfo = _callAppearanceInfos.Where(x => x.Indication == CalendarIndication.Holidays)
                     .FirstOrDefault(x => x.TimeInterval.Start.Date == monthCell.Date.Date);
 
                 if (null != callAppearanceInfo)

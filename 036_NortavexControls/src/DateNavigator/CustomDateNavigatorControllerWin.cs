@@ -6,6 +6,10 @@ using System.Globalization;
 
 namespace Nortavex.Controls.DateNavigator
 {
+    // The Nortavex namespace holds a TimeInterval of its own (times of day); this one is the
+    // scheduler's.
+    using TimeInterval = DevExpress.XtraScheduler.TimeInterval;
+
     public class CustomDateNavigatorControllerWin : DateNavigatorControllerWin
     {
         public CustomDateNavigatorControllerWin(IDateNavigatorControllerOwner owner) : base(owner)

@@ -1,4 +1,8 @@
 namespace Nortavex.Controls.Gantt {
+    // The Nortavex namespace holds a TimeInterval of its own (times of day); this one is the
+    // scheduler's.
+    using TimeInterval = DevExpress.XtraScheduler.TimeInterval;
+
     using Nortavex.Controls.Gantt.Helpers;
 
     using global::OblaTec.BW2Browser;

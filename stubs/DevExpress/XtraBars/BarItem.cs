@@ -10,8 +10,9 @@ using DevExpress.Utils;
 
 namespace DevExpress.XtraBars
 {
-    public class BarItem : Component
+    public class BarItem : Component, System.Windows.Forms.IBindableComponent
     {
+        private System.Windows.Forms.ControlBindingsCollection dataBindings;
         private readonly List<Action> linkUpdates = new List<Action>();
         private string caption;
         private bool enabled = true;
@@ -40,6 +41,11 @@ namespace DevExpress.XtraBars
         public string Hint { get; set; }
 
         public BarManager Manager { get; set; }
+
+        /// <summary>Bindings of the item's properties (EditValue...) to data.</summary>
+        public System.Windows.Forms.ControlBindingsCollection DataBindings => dataBindings ?? (dataBindings = new System.Windows.Forms.ControlBindingsCollection(this));
+
+        public System.Windows.Forms.BindingContext BindingContext { get; set; } = new System.Windows.Forms.BindingContext();
 
         /// <summary>The links that show this item, one for each collection it was added to.</summary>
         public BarItemLinks Links { get; } = new BarItemLinks();

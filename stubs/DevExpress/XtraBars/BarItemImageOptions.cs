@@ -22,6 +22,9 @@ namespace DevExpress.XtraBars
             }
         }
 
+        /// <summary>The name of a built-in image for the item.</summary>
+        public DevExpress.Utils.DxImageUri ImageUri { get; } = new DevExpress.Utils.DxImageUri(string.Empty);
+
         public Image LargeImage
         {
             get => largeImage;

@@ -30,6 +30,9 @@ namespace DevExpress.XtraBars
 
         public bool BeginGroup { get; set; }
 
+        /// <summary>The width of the link's editor (0: its own).</summary>
+        public int Width { get; set; }
+
         public bool Visible { get; set; } = true;
 
         /// <summary>The item is a checked check item or a pressed button.</summary>

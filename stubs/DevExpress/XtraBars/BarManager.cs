@@ -183,6 +183,23 @@ namespace DevExpress.XtraBars
             this.manager = manager;
         }
 
+        /// <summary>The item of that name, or null.</summary>
+        public BarItem this[string name]
+        {
+            get
+            {
+                foreach (var item in this)
+                {
+                    if (item.Name == name)
+                    {
+                        return item;
+                    }
+                }
+
+                return null;
+            }
+        }
+
         public BarButtonItem CreateButton(string caption)
         {
             var button = new BarButtonItem { Caption = caption };

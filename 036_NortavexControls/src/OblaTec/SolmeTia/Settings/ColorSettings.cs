@@ -60,7 +60,7 @@ namespace OblaTec.BW2Browser.Settings
             // Appointment default background comes from the skin's current-day calendar style,
             // while the cell and navigator colours are fixed RGB values.
             var calendarStyle = container.Skin.ControlSkin.GetCalendarStyle
-                (Skin.CalendarIndication.CurrentDayColors);
+                (Skin.CalendarIndication.Today);
 
             instance = new ColorSettings
             {
