@@ -114,7 +114,7 @@ namespace Nortavex.Controls.Calendar
 
             foreach (var icon in icons)
             {
-                var image = sourceItem.Style.skin.ControlSkin.GetImage(icon);
+                var image = sourceItem.Style.skin.ControlSkin.get_GetImage(icon);
                 // Each icon is redrawn into a 12×12 bitmap, so the layout can rely on a fixed icon
                 // size.
                 System.Drawing.Image buffer = new System.Drawing.Bitmap(IMAGE_HEIGHT, IMAGE_HEIGHT);

@@ -11,6 +11,7 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Skin;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Controls.Calendar.Helpers;
+using Nortavex.Controls.Extensions;
 using Nortavex.Controls.Helpers;
 using Control = OblaTec.BW2Browser.Forms.Control;
 using ControlContainer = OblaTec.BW2Browser.Forms.ControlContainer;
@@ -60,7 +61,7 @@ namespace Nortavex.Controls.Calendar
 
             portal = container.App.Portal;
             manager = new SchedulerControlManager(container, ImageHelper.CreatePrintPreviewImageList(portal));
-            manager.LoadAppointments += (s, e) => LoadData(e);
+            manager.LoadAppointments += (s, e) => LoadItems(e);
             manager.AppointmentSelect += (s, e) => Select(e.Item);
             manager.AppointmentDoubleClick += (s, e) => OpenOrCreate(e.Item);
             manager.UpdateAppointment += (s, e) => MoveItem(e);
@@ -190,7 +191,7 @@ namespace Nortavex.Controls.Calendar
 
             var menu = MenuItem.GetOrAddByKey(ObjectActionsMenuKey, ObjectActionsMenuKey);
             menu.Clear();
-            var boInfo = portal.BusinessObjects.GetInfoByID(item.ItemBOID);
+            var boInfo = portal.ConfigurationInfo.BusinessObjectInfos[item.ItemBOID];
             var e = new GetObjectActions { ItemId = item.ID };
             Container.RaiseControlEvent(this, e);
             if (e.Handled)
@@ -206,7 +207,7 @@ namespace Nortavex.Controls.Calendar
             BusinessItem bi = null;
             try
             {
-                bi = Container.BusinessItem.OpenItem(item.ID, BusinessItem.OpenStyle.Cache);
+                bi = portal.OpenItem(item.ID, item.ItemBOID, BusinessItem.OpenStyle.OpenReadOnly);
                 ObjectActions.AddObjectActions(bi, boInfo, item.ID, menu, new Hashtable(), new ObjectActions.ObjectActionsRequestContext(false, false, false), this);
             }
             finally
@@ -339,7 +340,7 @@ namespace Nortavex.Controls.Calendar
         }
 
         /// <summary>Asks the form for the items of the shown range and shows them.</summary>
-        private void LoadData(LoadAppointmentsEventAgrs e)
+        private void LoadItems(LoadAppointmentsEventAgrs e)
         {
             if (IgnoreRefresh || Container == null)
             {
@@ -387,6 +388,11 @@ namespace Nortavex.Controls.Calendar
                 result = items.Where(i => !ids.Contains(i.ID)).Concat(result).ToList();
             }
 
+            foreach (var item in result.Where(i => i.Style != null && i.Style.skin == null))
+            {
+                item.Style.skin = Skin;
+            }
+
             Items = result;
         }
 
@@ -406,7 +412,7 @@ namespace Nortavex.Controls.Calendar
         {
             if (item != null && item.ID != 0)
             {
-                portal.OpenItem(item.ID, item.ItemBOID, BusinessItem.OpenStyle.Edit).Show();
+                portal.OpenItem(item.ID, item.ItemBOID, BusinessItem.OpenStyle.OpenForWrite).Show();
                 return;
             }
 
@@ -441,7 +447,7 @@ namespace Nortavex.Controls.Calendar
             BusinessItem bi = null;
             try
             {
-                bi = portal.OpenItem(e.Item.ID, e.Item.ItemBOID, BusinessItem.OpenStyle.Edit);
+                bi = portal.OpenItem(e.Item.ID, e.Item.ItemBOID, BusinessItem.OpenStyle.OpenForWrite);
                 var updated = new BusinessItemUpdated { BItem = bi, StartDate = e.NewStartDate, EndDate = e.NewEndDate, IsAllDay = e.IsAllDay };
                 Container.RaiseControlEvent(this, updated);
                 e.Allow = updated.Handled && updated.BItem.Save();
@@ -467,7 +473,7 @@ namespace Nortavex.Controls.Calendar
                 return false;
             }
 
-            var bi = portal.OpenItem(item.ID, item.ItemBOID, BusinessItem.OpenStyle.Edit);
+            var bi = portal.OpenItem(item.ID, item.ItemBOID, BusinessItem.OpenStyle.OpenForWrite);
             try
             {
                 return bi.Delete();
@@ -481,7 +487,7 @@ namespace Nortavex.Controls.Calendar
         /// <summary>Shows the menu the form gives in OnShowContextMenu, else the control's own.</summary>
         private void ShowContextMenu()
         {
-            var e = new OnShowContextMenu { ContextMenu = new MenuItem() };
+            var e = new OnShowContextMenu { ContextMenu = new MenuBar() };
             FillActions(false, SelectedItem);
             if (SelectedItem != null && SelectedItem.ID != 0)
             {
@@ -495,17 +501,14 @@ namespace Nortavex.Controls.Calendar
             }
 
             Container.RaiseControlEvent(this, e);
-            if (e.ContextMenu.Count > 0)
-            {
-                e.ContextMenu.ShowPopUp();
-            }
+            e.ContextMenu.ShowPopUp();
         }
 
-        private void AddMenu(MenuItem target, string key)
+        private void AddMenu(MenuBar target, string key)
         {
             if (MenuItem.HasKey(key) && IsMenuItemEnabled(key))
             {
-                target.Add(MenuItem[key]);
+                target.Add(MenuItem.get_Item(key));
             }
         }
 
@@ -529,7 +532,7 @@ namespace Nortavex.Controls.Calendar
         private void InitToolBar()
         {
             toolBar = (ToolBar)Application.Controls.CreateInstance("ToolBar", this);
-            toolBar.BorderStyle = ToolBarBorderStyle.BottomBorderOnly;
+            toolBar.BorderStyle = ToolBarBorderStyle.Separator;
             toolBar.Visible = true;
         }
 
@@ -538,7 +541,7 @@ namespace Nortavex.Controls.Calendar
             FilterToolBar = (FilterToolbar)Application.Controls.CreateInstance("FilterToolbar", this);
             FilterToolBar.SelectedFilterChanged += tb => LoadData(null);
             FilterToolBar.IgnoreRefresh = true;
-            FilterToolBar.BorderStyle = ToolBarBorderStyle.BottomBorderOnly;
+            FilterToolBar.BorderStyle = ToolBarBorderStyle.Separator;
             FilterToolBar.Size = new Size(0, Application.CurrentStyle.Metrics.BarHeight);
             FilterToolBar.Visible = false;
         }
@@ -563,7 +566,7 @@ namespace Nortavex.Controls.Calendar
                 toolBar.Clear(false);
                 foreach (var key in new[] { NewItemMenuKey, DeleteMenuKey, PrintMenuKey, TodayMenuKey, JumpToDateMenuKey, Day1MenuKey, Days5MenuKey, Days7MenuKey, MonthViewMenuKey })
                 {
-                    toolBar.Add(menu[key], true, 0);
+                    toolBar.Add(menu.get_Item(key), true, 0);
                 }
 
                 toolBar.AddSeparator();
@@ -614,7 +617,7 @@ namespace Nortavex.Controls.Calendar
             public Color BorderFillColor = Color.White;
             public string Icons = string.Empty;
             public Color TextColor = Color.Black;
-            public ISkin skin = Portal.CurrentInstance?.Application.Skin;
+            public ISkin skin;
         }
 
         /// <summary>A marked time range of the cells.</summary>
@@ -795,7 +798,7 @@ namespace Nortavex.Controls.Calendar
             {
             }
 
-            public MenuItem ContextMenu { get; set; }
+            public MenuBar ContextMenu { get; set; }
         }
 
         public class OnFilterIDColumn : OnFilterIDColumnBase

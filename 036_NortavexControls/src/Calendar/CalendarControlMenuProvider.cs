@@ -39,17 +39,17 @@ namespace Nortavex.Controls.Calendar
             if (itemId == 0)
             {
                 supportedMenus.AddRange(GetSupportedMenuKeys()
-                    .Where(menuKey => calendarControl.MenuItem[menuKey] != null 
+                    .Where(menuKey => calendarControl.MenuItem.get_Item(menuKey) != null 
                                       && menuKey != "ObjectActions" 
                                       && menuKey != "Delete"
                                       && menuKey != "Open")
-                    .Select(menuKey => calendarControl.MenuItem[menuKey]));
+                    .Select(menuKey => calendarControl.MenuItem.get_Item(menuKey)));
                 return supportedMenus;
             }
             // Actions are filled for the selected item before reading MenuItem, so ObjectActions
             // reflects that item.
             calendarControl.FillActions(false, calendarControl.SelectedItem);
-            supportedMenus.AddRange(GetSupportedMenuKeys().Where(menuKey => calendarControl.MenuItem[menuKey] != null).Select(menuKey => calendarControl.MenuItem[menuKey]));
+            supportedMenus.AddRange(GetSupportedMenuKeys().Where(menuKey => calendarControl.MenuItem.get_Item(menuKey) != null).Select(menuKey => calendarControl.MenuItem.get_Item(menuKey)));
             return supportedMenus;
         }
 

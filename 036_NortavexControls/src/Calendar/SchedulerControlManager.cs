@@ -513,7 +513,7 @@ namespace Nortavex.Controls.Calendar
     {
       try
       {
-        var item = _portal.OpenItem(selectedItem.PortalFileId, selectedItem.PortalFileBoid, BusinessItem.OpenStyle.Edit);
+        var item = _portal.OpenItem(selectedItem.PortalFileId, selectedItem.PortalFileBoid, BusinessItem.OpenStyle.OpenForWrite);
         try
         {
           return ((AttachmentItem)item).GetDocumentCopy();

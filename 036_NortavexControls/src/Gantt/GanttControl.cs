@@ -431,7 +431,7 @@ namespace Nortavex.Controls.Gantt
                 catch (Exception e)
                 {
                     ganttEvent.Cancel = true;
-                    throw new BW2Exception(IsUserSolutionDeveloper ? e.Message : promptKey, e);
+                    throw new BW2Exception(IsUserSolutionDeveloper() ? e.Message : promptKey, e);
                 }
 
             }, this);
@@ -565,7 +565,7 @@ namespace Nortavex.Controls.Gantt
 
                 if (menuItem.HasKey(PAGE_PREVIEW_MENU_KEY))
                 {
-                    _toolBar.Add(menuItem[PAGE_PREVIEW_MENU_KEY], false, 0);
+                    _toolBar.Add(menuItem.get_Item(PAGE_PREVIEW_MENU_KEY), false, 0);
                 }
 
                 AddToolbarItem(DATE_TODAY_MENU_KEY, menuItem, true);
@@ -583,7 +583,7 @@ namespace Nortavex.Controls.Gantt
                 if (DisplayMode == DisplayMode.ProjectsAndSubprojects)
                 {
                     _toolBar.AddSeparator();
-                    _toolBar.Add(menuItem.Add(SHOW_SUB_PROJECTS_MENU_KEY, CheckBoxMenuItem.CheckBoxStyle.None, _ganttControlManager.ShowSubProjects, SHOW_SUB_PROJECTS_MENU_KEY, "", ""), true, 0);
+                    _toolBar.Add(menuItem.Add(SHOW_SUB_PROJECTS_MENU_KEY, CheckBoxMenuItem.CheckBoxStyle.CheckBox, _ganttControlManager.ShowSubProjects, SHOW_SUB_PROJECTS_MENU_KEY, "", ""), true, 0);
                 }
             }
             finally
@@ -600,7 +600,7 @@ namespace Nortavex.Controls.Gantt
                 {
                     _toolBar.AddSeparator();
                 }
-                _toolBar.Add(menuItem[key], true, 0);
+                _toolBar.Add(menuItem.get_Item(key), true, 0);
             }
         }
         /// <summary>
@@ -684,7 +684,7 @@ namespace Nortavex.Controls.Gantt
             // the selection.
             FilterToolbar.IgnoreRefresh = true;
 
-            FilterToolbar.BorderStyle = ToolBarBorderStyle.BottomBorderOnly;
+            FilterToolbar.BorderStyle = ToolBarBorderStyle.Separator;
             // The initial height is one bar; the width is set on the first resize.
             FilterToolbar.Size = new Size(0, Application.CurrentStyle.Metrics.BarHeight);
 
@@ -694,7 +694,7 @@ namespace Nortavex.Controls.Gantt
         {
             _toolBar = (ToolBar)Application.Controls.CreateInstance("ToolBar", this);
             _toolBar.Resize += ToolbarOnResize;
-            _toolBar.BorderStyle = ToolBarBorderStyle.BottomBorderOnly;
+            _toolBar.BorderStyle = ToolBarBorderStyle.Separator;
             _toolBar.Visible = true;
         }
         private void ResizeToolBar(Point position, Size size)

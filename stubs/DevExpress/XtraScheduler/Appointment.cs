@@ -180,6 +180,15 @@ namespace DevExpress.XtraScheduler
         }
     }
 
+    /// <summary>The part of the day that is worked (or printed).</summary>
+    public class WorkTimeInterval : TimeOfDayInterval
+    {
+        public WorkTimeInterval(TimeSpan start, TimeSpan end)
+            : base(start, end)
+        {
+        }
+    }
+
     public class TimeOfDayInterval
     {
         public TimeOfDayInterval(TimeSpan start, TimeSpan end)

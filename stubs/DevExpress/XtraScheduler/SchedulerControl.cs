@@ -200,6 +200,8 @@ namespace DevExpress.XtraScheduler
 
         public SchedulerServices Services { get; }
 
+        public DevExpress.XtraScheduler.Printing.SchedulerPrintStyleCollection PrintStyles { get; } = new DevExpress.XtraScheduler.Printing.SchedulerPrintStyleCollection();
+
         public List<Appointment> SelectedAppointments { get; } = new List<Appointment>();
 
         /// <summary>The time the user picked (a cell, or the selected appointment's time).</summary>
@@ -233,6 +235,11 @@ namespace DevExpress.XtraScheduler
         public void RemoveService(Type serviceType)
         {
             services.RemoveService(serviceType);
+        }
+
+        internal void SetModalFormOpened(bool opened)
+        {
+            state.IsModalFormOpened = opened;
         }
 
         public void BeginUpdate()
@@ -600,6 +607,15 @@ namespace DevExpress.XtraScheduler
                 g.FillRectangle(brush, view.Bounds);
                 g.FillRectangle(status, ActiveView.IsHorizontal ? new Rectangle(view.Bounds.Left, view.Bounds.Top, view.Bounds.Width, 3) : new Rectangle(view.Bounds.Left, view.Bounds.Top, 4, view.Bounds.Height));
                 g.DrawRectangle(border, view.Bounds);
+            }
+
+            if (view is HorizontalAppointmentViewInfo bar && view.Appointment.PercentComplete > 0
+                && (bar.Options.PercentCompleteDisplayType == PercentCompleteDisplayType.Bar || bar.Options.PercentCompleteDisplayType == PercentCompleteDisplayType.BarAndValue))
+            {
+                using (var done = new SolidBrush(bar.PercentCompleteColor))
+                {
+                    g.FillRectangle(done, bar.PercentCompleteBounds);
+                }
             }
         }
 

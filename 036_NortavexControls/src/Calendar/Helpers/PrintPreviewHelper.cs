@@ -8,7 +8,6 @@ using DevExpress.XtraEditors;
 using DevExpress.XtraLayout;
 using DevExpress.XtraLayout.Customization;
 using DevExpress.XtraScheduler;
-using DevExpress.XtraScheduler.Design;
 using DevExpress.XtraScheduler.Forms;
 using DevExpress.XtraScheduler.Native;
 using DevExpress.XtraScheduler.Printing;

@@ -7,7 +7,7 @@ using Nortavex.Utils;
 
 namespace Nortavex.Controls.Calendar.Helpers
 {
-    public class SchedulerHelper
+    public static class SchedulerHelper
     {
         /// <summary>
         /// amount is the weight of color from 0 to 1; the result is always opaque. E.g. red 200 on
@@ -37,7 +37,7 @@ namespace Nortavex.Controls.Calendar.Helpers
             }
         }
 
-        public static void FixBugWithJumpToUpCell(AppointmentResizeEventArgs e, int timeScaleToMinutes)
+        public static void FixBugWithJumpToUpCell(this AppointmentResizeEventArgs e, int timeScaleToMinutes)
         {
             // Moves the start one scale step later and shortens the duration by the same step, so
             // the end stays put.
@@ -45,19 +45,19 @@ namespace Nortavex.Controls.Calendar.Helpers
             e.EditedAppointment.Duration = e.EditedAppointment.Duration.Add(-TimeSpan.FromMinutes(timeScaleToMinutes));
         }
 
-        public static void FixBugWithJumpThroughNextCell(AppointmentResizeEventArgs e, int timeScaleToMinutes)
+        public static void FixBugWithJumpThroughNextCell(this AppointmentResizeEventArgs e, int timeScaleToMinutes)
         {
             e.EditedAppointment.Duration = e.EditedAppointment.Duration.Add(-TimeSpan.FromMinutes(timeScaleToMinutes));
         }
 
-        public static DateTime FixMultiDayAppointmentEndDate(DateTime originalEndDate)
+        public static DateTime FixMultiDayAppointmentEndDate(this DateTime originalEndDate)
         {
             // An end at exactly midnight is moved one day later, e.g. 05-03 00:00 becomes 05-04
             // 00:00.
             return originalEndDate.Hour == 0 && originalEndDate.Minute == 0 ? originalEndDate.AddDays(1) : originalEndDate;
         }
 
-        public static DateTime UnFixMultiDayAppointmentEndDate(DateTime originalEndDate)
+        public static DateTime UnFixMultiDayAppointmentEndDate(this DateTime originalEndDate)
         {
             // Reverses FixMultiDayAppointmentEndDate for date-only values by stepping back one
             // day.

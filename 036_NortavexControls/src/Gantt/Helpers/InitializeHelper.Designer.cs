@@ -10,7 +10,6 @@ namespace Nortavex.Controls.Gantt.Helpers
     using DevExpress.XtraScheduler;
     using DevExpress.XtraScheduler.Localization;
     using DevExpress.XtraScheduler.Native;
-    using DevExpress.XtraScheduler.Reporting;
     using DevExpress.XtraScheduler.UI;
     using System;
     using System.Drawing;

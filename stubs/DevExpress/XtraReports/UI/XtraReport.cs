@@ -18,7 +18,7 @@ using DevExpress.XtraPrinting.Shape;
 
 namespace DevExpress.XtraReports.UI
 {
-    public class XtraReport : Component
+    public class XtraReport : Component, ISupportInitialize
     {
         public XtraReport()
         {
@@ -38,6 +38,17 @@ namespace DevExpress.XtraReports.UI
         public Font Font { get; set; } = SystemFonts.DefaultFont;
 
         public Margins Margins { get; set; } = new Margins(100, 100, 100, 100);
+
+        /// <summary>The report layout version the report was made for.</summary>
+        public string Version { get; set; }
+
+        public void BeginInit()
+        {
+        }
+
+        public void EndInit()
+        {
+        }
 
         internal PrintDocument Document { get; private set; }
 
@@ -107,9 +118,22 @@ namespace DevExpress.XtraReports.UI
 
     public abstract class Band
     {
+        public string Name { get; set; }
+
         public float HeightF { get; set; }
 
-        public XRControlCollection Controls { get; } = new XRControlCollection();
+        public int Height
+        {
+            get => (int)HeightF;
+            set => HeightF = value;
+        }
+
+        public XRControlCollection Controls { get; }
+
+        protected Band()
+        {
+            Controls = new XRControlCollection(this);
+        }
 
         /// <summary>Draws the controls whose top lies in [from, to), moved by offset.</summary>
         internal void Draw(Graphics graphics, float offset, float from, float to, Font font)
@@ -133,13 +157,68 @@ namespace DevExpress.XtraReports.UI
     {
     }
 
+    /// <summary>The controls of a band, drawn in order (the last on top).</summary>
     public class XRControlCollection : List<XRControl>
     {
+        internal XRControlCollection(Band band)
+        {
+            Band = band;
+        }
+
+        internal Band Band { get; }
+
+        public new void Add(XRControl control)
+        {
+            base.Add(control);
+            control.Parent = Band;
+        }
+
+        public new void AddRange(IEnumerable<XRControl> controls)
+        {
+            foreach (var control in controls)
+            {
+                Add(control);
+            }
+        }
     }
 
     public abstract class XRControl
     {
         public string Name { get; set; }
+
+        public object Tag { get; set; }
+
+        internal Band Parent { get; set; }
+
+        public Size Size
+        {
+            get => Size.Round(SizeF);
+            set => SizeF = value;
+        }
+
+        public int Width
+        {
+            get => (int)WidthF;
+            set => WidthF = value;
+        }
+
+        /// <summary>Draws the control over the others of its band.</summary>
+        public void BringToFront()
+        {
+            if (Parent != null && Parent.Controls.Remove(this))
+            {
+                Parent.Controls.Add(this);
+            }
+        }
+
+        /// <summary>Draws the control under the others of its band.</summary>
+        public void SendToBack()
+        {
+            if (Parent != null && Parent.Controls.Remove(this))
+            {
+                Parent.Controls.Insert(0, this);
+            }
+        }
 
         public bool Visible { get; set; } = true;
 
@@ -326,8 +405,18 @@ namespace DevExpress.XtraReports.UI
         private PrintPreviewFormEx previewForm;
 
         public ReportPrintTool(XtraReport report)
+            : this(report, true)
+        {
+        }
+
+        /// <summary>The second argument says whether the report may be made before it is shown.</summary>
+        public ReportPrintTool(XtraReport report, bool createDocument)
         {
             Report = report;
+            if (createDocument)
+            {
+                report.CreateDocument();
+            }
         }
 
         public XtraReport Report { get; }

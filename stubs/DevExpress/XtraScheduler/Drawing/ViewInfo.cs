@@ -130,8 +130,26 @@ namespace DevExpress.XtraScheduler.Drawing
         {
         }
 
+        public AppointmentViewInfoOptions Options { get; } = new AppointmentViewInfoOptions();
+
+        /// <summary>The colour of the done part.</summary>
+        internal Color PercentCompleteColor { get; set; } = SystemColors.Highlight;
+
         /// <summary>The done part of a Gantt bar.</summary>
         internal Rectangle PercentCompleteBounds => new Rectangle(InnerBounds.X, InnerBounds.Y, InnerBounds.Width * Math.Max(0, Math.Min(100, Appointment.PercentComplete)) / 100, InnerBounds.Height);
+    }
+
+    public class AppointmentViewInfoOptions
+    {
+        public PercentCompleteDisplayType PercentCompleteDisplayType { get; set; } = PercentCompleteDisplayType.Bar;
+    }
+
+    public enum PercentCompleteDisplayType
+    {
+        None,
+        Bar,
+        Value,
+        BarAndValue,
     }
 
     public class AppointmentStatusViewInfo
