@@ -6,11 +6,13 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Drawing;
+using DevExpress.Utils;
 
 namespace DevExpress.XtraBars
 {
-    public class BarItem : Component
+    public class BarItem : Component, System.Windows.Forms.IBindableComponent
     {
+        private System.Windows.Forms.ControlBindingsCollection dataBindings;
         private readonly List<Action> linkUpdates = new List<Action>();
         private string caption;
         private bool enabled = true;
@@ -39,6 +41,11 @@ namespace DevExpress.XtraBars
         public string Hint { get; set; }
 
         public BarManager Manager { get; set; }
+
+        /// <summary>Bindings of the item's properties (EditValue...) to data.</summary>
+        public System.Windows.Forms.ControlBindingsCollection DataBindings => dataBindings ?? (dataBindings = new System.Windows.Forms.ControlBindingsCollection(this));
+
+        public System.Windows.Forms.BindingContext BindingContext { get; set; } = new System.Windows.Forms.BindingContext();
 
         /// <summary>The links that show this item, one for each collection it was added to.</summary>
         public BarItemLinks Links { get; } = new BarItemLinks();
@@ -76,6 +83,13 @@ namespace DevExpress.XtraBars
         public BarItemLinkAlignment Alignment { get; set; }
 
         public BarItemImageOptions ImageOptions { get; } = new BarItemImageOptions();
+
+        public DefaultBoolean AllowHtmlText { get; set; } = DefaultBoolean.Default;
+
+        public BarItemPaintStyle PaintStyle { get; set; }
+
+        /// <summary>The look of the item's links in each state.</summary>
+        public BarItemAppearances ItemAppearance { get; } = new BarItemAppearances();
 
         public Image Glyph
         {
@@ -135,6 +149,25 @@ namespace DevExpress.XtraBars
 
             base.Dispose(disposing);
         }
+    }
+
+    public enum BarItemPaintStyle
+    {
+        Standard,
+        Caption,
+        CaptionInMenu,
+        CaptionGlyph,
+    }
+
+    public class BarItemAppearances
+    {
+        public AppearanceObject Normal { get; } = new AppearanceObject();
+
+        public AppearanceObject Hovered { get; } = new AppearanceObject();
+
+        public AppearanceObject Pressed { get; } = new AppearanceObject();
+
+        public AppearanceObject Disabled { get; } = new AppearanceObject();
     }
 
     /// <summary>The links of one item (BarItem.Links).</summary>
