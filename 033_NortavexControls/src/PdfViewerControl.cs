@@ -213,9 +213,9 @@ namespace Nortavex.Controls
             // already on the toolbar.
             foreach (string menuKey in new string[] { RotateClockwiseMenuKey, RotateCounterClockwiseMenuKey, ZoomInMenuKey, ZoomOutMenuKey, ZoomModeMenuKey })
             {
-                if (this.MenuItem[menuKey] != null && !tb.Exists(menuKey))
+                if (this.MenuItem.get_Item(menuKey) != null && !tb.get_Exists(menuKey))
                 {
-                    tb.Add(this.MenuItem[menuKey], false, index);
+                    tb.Add(this.MenuItem.get_Item(menuKey), false, index);
                     ++index;
                 }
             }
@@ -228,9 +228,9 @@ namespace Nortavex.Controls
             bool isDocumentLoaded = IsDocumentLoaded;
             foreach (string menuKey in new string[] { RotateClockwiseMenuKey, RotateCounterClockwiseMenuKey, ZoomInMenuKey, ZoomOutMenuKey, ZoomModeMenuKey })
             {
-                if (this.MenuItem[menuKey] != null)
+                if (this.MenuItem.get_Item(menuKey) != null)
                 {
-                    this.MenuItem[menuKey].Enabled = isDocumentLoaded;
+                    this.MenuItem.get_Item(menuKey).Enabled = isDocumentLoaded;
                 }
             }
         }

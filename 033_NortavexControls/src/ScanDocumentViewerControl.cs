@@ -221,9 +221,9 @@ namespace Nortavex.Controls {
         protected override void OnConfigureToolBar(ToolBar toolbar) {
             foreach (string key in new string[] { RotateClockwiseMenuKey, RotateCounterClockwiseMenuKey,
             ZoomInMenuKey, ZoomOutMenuKey, NavigatePreviousPageMenuKey, NavigateNextPageMenuKey, SaveMenuKey  }) {
-                if (MenuItem[key] != null)
-                    if (!toolbar.Exists(key))
-                        toolbar.Add(MenuItem[key], false, 0);
+                if (MenuItem.get_Item(key) != null)
+                    if (!toolbar.get_Exists(key))
+                        toolbar.Add(MenuItem.get_Item(key), false, 0);
             }
             EnableMenuItems();
         }
@@ -238,16 +238,16 @@ namespace Nortavex.Controls {
             ZoomInMenuKey, ZoomOutMenuKey };
 
             foreach (string key in pdfItems) {
-                if (MenuItem[key] != null)
-                    MenuItem[key].Enabled = pdfEnabled;
+                if (MenuItem.get_Item(key) != null)
+                    MenuItem.get_Item(key).Enabled = pdfEnabled;
             }
-            if (MenuItem[NavigatePreviousPageMenuKey] != null)
-                MenuItem[NavigatePreviousPageMenuKey].Enabled = !(InnerControl is DevExpress.XtraPdfViewer.PdfViewer) && (m_Frames > 1 && m_FrameIndex > 0);
-            if (MenuItem[NavigateNextPageMenuKey] != null)
-                MenuItem[NavigateNextPageMenuKey].Enabled = !(InnerControl is DevExpress.XtraPdfViewer.PdfViewer) && (m_Frames > 1 && m_FrameIndex < m_Frames-1);
+            if (MenuItem.get_Item(NavigatePreviousPageMenuKey) != null)
+                MenuItem.get_Item(NavigatePreviousPageMenuKey).Enabled = !(InnerControl is DevExpress.XtraPdfViewer.PdfViewer) && (m_Frames > 1 && m_FrameIndex > 0);
+            if (MenuItem.get_Item(NavigateNextPageMenuKey) != null)
+                MenuItem.get_Item(NavigateNextPageMenuKey).Enabled = !(InnerControl is DevExpress.XtraPdfViewer.PdfViewer) && (m_Frames > 1 && m_FrameIndex < m_Frames-1);
 
-            if (MenuItem[SaveMenuKey] != null)
-                MenuItem[SaveMenuKey].Enabled = !string.IsNullOrEmpty(m_TmpFilePath);
+            if (MenuItem.get_Item(SaveMenuKey) != null)
+                MenuItem.get_Item(SaveMenuKey).Enabled = !string.IsNullOrEmpty(m_TmpFilePath);
         }
         public void RotatePdf(int angle) {
             // Angles add up, so counter-clockwise is done as +270 rather than -90.
@@ -324,7 +324,7 @@ namespace Nortavex.Controls {
                         if (InnerControl is DevExpress.XtraPdfViewer.PdfViewer) RotatePdf(90);
                         else {
                             RotatePic(RotateFlipType.Rotate90FlipNone);
-                            MenuItem[SaveMenuKey].Enabled = true;
+                            MenuItem.get_Item(SaveMenuKey).Enabled = true;
                         }
                     }
                     break;
@@ -333,7 +333,7 @@ namespace Nortavex.Controls {
                         if (InnerControl is DevExpress.XtraPdfViewer.PdfViewer) RotatePdf(270);
                         else {
                             RotatePic(RotateFlipType.Rotate270FlipNone);
-                            MenuItem[SaveMenuKey].Enabled = true;
+                            MenuItem.get_Item(SaveMenuKey).Enabled = true;
                         }
                     }
                     break;

@@ -1397,7 +1397,7 @@ namespace Nortavex.Controls.Activities
 
             var newCall = menuItem.Add("Call", "Call", "ClbTasksCall", "Call");
             // The ribbon properties put Call and Task in the "New" group of the host ribbon.
-            newCall.set_CustomData("RibbonProperties", "group=aNew;groupText=New");
+            newCall["RibbonProperties"] = "group=aNew;groupText=New";
             newCall.OnClick += async (s, e) =>
             {
                 await context.ExecuteAsInteractiveAsync(async i =>
@@ -1410,7 +1410,7 @@ namespace Nortavex.Controls.Activities
             };
 
             var newTask = menuItem.Add("Task", "Task", "ClbTasksTask", "Task");
-            newTask.set_CustomData("RibbonProperties", "group=aNew;groupText=New");
+            newTask["RibbonProperties"] = "group=aNew;groupText=New";
             newTask.OnClick += async (s, e) =>
             {
                 await context.ExecuteAsInteractiveAsync(async i =>

@@ -130,12 +130,12 @@ namespace Nortavex.Controls.Explorer
             });
             this.info.LoadUserSettingsAction(WidgetsDeskUserSettingsKey, s => this.desktopForm.RestoreLayoutFromStream(s), settingsXml =>
             {
-                var settings = XMLHelper.Deserialize<WidgetsDeskUserSettingsInfo>(settingsXml);
+                var settings = settingsXml.Deserialize<WidgetsDeskUserSettingsInfo>();
                 if (settings == null || settings.DockLayout.IsEmpty())
                 {
                     return null;
                 }
-                return settings.DockLayout.GetStream();
+                return XmlUtils.GenerateStreamFromUtf8String(settings.DockLayout);
             }, () => this.desktopForm.RestoreDefaultLayout());
             this.desktopForm.Init(this.info.BaseColor, this.info.DesktopNavigationImage, this.info.DesktopRefreshImage, this.desktopGroups?.SelectMany(g => g.Items) ?? Enumerable.Empty<DesktopItemInfo>());
             this.desktopForm.OnNavigationItem += this.OnDesktopFormNavigationItem;

@@ -18,11 +18,11 @@ namespace Nortavex.Controls.SpreadSheet
 			// values stored by the constructor.
 			get
 			{
-				return Convert.ToInt32(base.get_Argument("SheetIndex"));
+				return Convert.ToInt32(base["SheetIndex"]);
 			}
 			private set
 			{
-				base.set_Argument("SheetIndex", value);
+				base["SheetIndex"] = value;
 			}
 		}
 
@@ -31,11 +31,11 @@ namespace Nortavex.Controls.SpreadSheet
 		{
 			get
 			{
-				return Convert.ToString(base.get_Argument("SheetName"));
+				return Convert.ToString(base["SheetName"]);
 			}
 			private set
 			{
-				base.set_Argument("SheetName", value);
+				base["SheetName"] = value;
 			}
 		}
 
@@ -44,11 +44,11 @@ namespace Nortavex.Controls.SpreadSheet
 		{
 			get
 			{
-				return Convert.ToInt32(base.get_Argument("ColumnIndex"));
+				return Convert.ToInt32(base["ColumnIndex"]);
 			}
 			private set
 			{
-				base.set_Argument("ColumnIndex", value);
+				base["ColumnIndex"] = value;
 			}
 		}
 
@@ -57,11 +57,11 @@ namespace Nortavex.Controls.SpreadSheet
 		{
 			get
 			{
-				return Convert.ToInt32(base.get_Argument("RowIndex"));
+				return Convert.ToInt32(base["RowIndex"]);
 			}
 			private set
 			{
-				base.set_Argument("RowIndex", value);
+				base["RowIndex"] = value;
 			}
 		}
 
@@ -70,11 +70,11 @@ namespace Nortavex.Controls.SpreadSheet
 		{
 			get
 			{
-				return Convert.ToString(base.get_Argument("Value"));
+				return Convert.ToString(base["Value"]);
 			}
 			private set
 			{
-				base.set_Argument("Value", value);
+				base["Value"] = value;
 			}
 		}
 
@@ -83,11 +83,11 @@ namespace Nortavex.Controls.SpreadSheet
 		{
 			get
 			{
-				return Convert.ToString(base.get_Argument("Formula"));
+				return Convert.ToString(base["Formula"]);
 			}
 			private set
 			{
-				base.set_Argument("Formula", value);
+				base["Formula"] = value;
 			}
 		}
 
@@ -96,11 +96,11 @@ namespace Nortavex.Controls.SpreadSheet
 		{
 			get
 			{
-				return Convert.ToString(base.get_Argument("OldValue"));
+				return Convert.ToString(base["OldValue"]);
 			}
 			private set
 			{
-				base.set_Argument("OldValue", value);
+				base["OldValue"] = value;
 			}
 		}
 
@@ -109,11 +109,11 @@ namespace Nortavex.Controls.SpreadSheet
 		{
 			get
 			{
-				return Convert.ToString(base.get_Argument("OldFormula"));
+				return Convert.ToString(base["OldFormula"]);
 			}
 			private set
 			{
-				base.set_Argument("OldFormula", value);
+				base["OldFormula"] = value;
 			}
 		}
 

@@ -5,6 +5,11 @@ namespace DevExpress.LookAndFeel
 {
     public class UserLookAndFeel : DevExpress.Skins.ISkinProvider
     {
+        /// <summary>The look and feel the elements use unless they set their own.</summary>
+        public static UserLookAndFeel Default { get; } = new UserLookAndFeel();
+
+        public UserLookAndFeel ActiveLookAndFeel => UseDefaultLookAndFeel && this != Default ? Default : this;
+
         public bool UseDefaultLookAndFeel { get; set; } = true;
 
         public LookAndFeelStyle Style { get; set; } = LookAndFeelStyle.Skin;

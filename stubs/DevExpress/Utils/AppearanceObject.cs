@@ -15,6 +15,8 @@ namespace DevExpress.Utils
         /// <summary>Points added to the font size the element is painted with.</summary>
         public int FontSizeDelta { get; set; }
 
+        public FontStyle FontStyleDelta { get; set; }
+
         public Color BorderColor { get; set; }
 
         public Color ForeColor { get; set; }

@@ -9,6 +9,11 @@ namespace DevExpress.Utils
     {
         public List<Image> Images { get; } = new List<Image>();
 
+        public void Clear()
+        {
+            Images.Clear();
+        }
+
         public void AddImage(Image image)
         {
             Images.Add(image);

@@ -9,6 +9,8 @@ namespace DevExpress.Utils
         public VertAlignment VAlignment { get; set; }
 
         public WordWrap WordWrap { get; set; }
+
+        public Trimming Trimming { get; set; }
     }
 
     public enum VertAlignment

@@ -19,6 +19,30 @@ namespace DevExpress.XtraEditors
 
         public event HyperlinkClickEventHandler HyperlinkClick;
 
+        /// <summary>The colours, font and text options the caller sets for the label.</summary>
+        public AppearanceObject Appearance => appearance ?? (appearance = CreateAppearance());
+
+        private AppearanceObject appearance;
+
+        /// <summary>Vertical: the label keeps its width and grows in height to wrap its text.</summary>
+        public LabelAutoSizeMode AutoSizeMode
+        {
+            get => autoSizeMode;
+            set
+            {
+                autoSizeMode = value;
+                AutoSize = value == LabelAutoSizeMode.Horizontal || value == LabelAutoSizeMode.Default;
+                if (value == LabelAutoSizeMode.Vertical)
+                {
+                    Height = GetPreferredSize(new Size(Width, 0)).Height;
+                }
+            }
+        }
+
+        private LabelAutoSizeMode autoSizeMode;
+
+        protected virtual AppearanceObject CreateAppearance() => new AppearanceObject();
+
         public bool AllowHtmlString
         {
             get => allowHtmlString;

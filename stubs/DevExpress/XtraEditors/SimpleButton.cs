@@ -12,5 +12,11 @@ namespace DevExpress.XtraEditors
         }
 
         public SimpleButtonImageOptions ImageOptions { get; }
+
+        public DevExpress.LookAndFeel.UserLookAndFeel LookAndFeel { get; } = new DevExpress.LookAndFeel.UserLookAndFeel();
+
+        public DevExpress.Utils.AppearanceObject Appearance { get; } = new DevExpress.Utils.AppearanceObject();
+
+        public object StyleController { get; set; }
     }
 }

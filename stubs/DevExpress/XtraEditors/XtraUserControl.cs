@@ -6,5 +6,6 @@ namespace DevExpress.XtraEditors
 {
     public class XtraUserControl : UserControl
     {
+        public DevExpress.LookAndFeel.UserLookAndFeel LookAndFeel { get; } = new DevExpress.LookAndFeel.UserLookAndFeel();
     }
 }

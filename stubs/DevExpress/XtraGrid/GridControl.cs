@@ -214,6 +214,12 @@ namespace DevExpress.XtraGrid
             (mainView as ColumnView)?.OnRowPrePaint(e);
         }
 
+        protected override void OnRowPostPaint(DataGridViewRowPostPaintEventArgs e)
+        {
+            base.OnRowPostPaint(e);
+            (mainView as ColumnView)?.OnRowPostPaint(e);
+        }
+
         protected override void OnCellMouseClick(DataGridViewCellMouseEventArgs e)
         {
             base.OnCellMouseClick(e);
@@ -235,19 +241,20 @@ namespace DevExpress.XtraGrid
         protected override void OnMouseDown(MouseEventArgs e)
         {
             base.OnMouseDown(e);
-            mainView?.RaiseMouseDown(e);
+            mainView?.RaiseMouseDown(DevExpress.Utils.DXMouseEventArgs.GetMouseArgs(e));
         }
 
         protected override void OnMouseUp(MouseEventArgs e)
         {
             base.OnMouseUp(e);
-            mainView?.RaiseMouseUp(e);
+            mainView?.RaiseMouseUp(DevExpress.Utils.DXMouseEventArgs.GetMouseArgs(e));
         }
 
         protected override void OnDoubleClick(EventArgs e)
         {
             base.OnDoubleClick(e);
-            mainView?.RaiseDoubleClick(e);
+            var point = PointToClient(MousePosition);
+            mainView?.RaiseDoubleClick(new DevExpress.Utils.DXMouseEventArgs(MouseButtons.Left, 2, point.X, point.Y, 0));
         }
 
         protected override void OnKeyDown(KeyEventArgs e)

@@ -89,6 +89,27 @@ namespace DevExpress.XtraLayout
 
         public bool AllowHotTrack { get; set; }
 
+        public int TextToControlDistance { get; set; } = 5;
+
+        /// <summary>Moves the item next to <paramref name="target"/> in the target's group.</summary>
+        public bool Move(BaseLayoutItem target, InsertType insertType, MoveType moveType)
+        {
+            var group = target?.Parent;
+            if (group == null || target == this)
+            {
+                return false;
+            }
+
+            Parent?.Remove(this);
+            group.Insert(this, target, insertType);
+            return true;
+        }
+
+        public bool Move(DevExpress.XtraLayout.Customization.LayoutItemDragController controller)
+        {
+            return Move(controller.Target, controller.InsertType, MoveType.Inside);
+        }
+
         public string CustomizationFormText { get; set; }
 
         public bool StartNewLine { get; set; }

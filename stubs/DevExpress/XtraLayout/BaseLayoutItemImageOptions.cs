@@ -8,6 +8,6 @@ namespace DevExpress.XtraLayout
     {
         public Image Image { get; set; }
 
-        public DevExpress.XtraEditors.ImageLocation Alignment { get; set; }
+        public ContentAlignment Alignment { get; set; }
     }
 }

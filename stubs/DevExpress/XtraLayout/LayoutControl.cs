@@ -107,6 +107,16 @@ namespace DevExpress.XtraLayout
             return (baseItem?.Parent ?? Root).AddItem(text, control, baseItem, insertType);
         }
 
+        public LayoutControlItem AddItem(string text, Control control, BaseLayoutItem baseItem)
+        {
+            return (baseItem?.Parent ?? Root).AddItem(text, control, baseItem);
+        }
+
+        public LayoutControlItem AddItem(LayoutControlItem newItem, BaseLayoutItem baseItem, InsertType insertType)
+        {
+            return (baseItem?.Parent ?? Root).AddItem(newItem, baseItem, insertType);
+        }
+
         public LayoutControlGroup AddGroup()
         {
             return Root.AddGroup();

@@ -263,6 +263,16 @@ namespace DevExpress.XtraLayout
             Relayout();
         }
 
+        internal void Remove(BaseLayoutItem item)
+        {
+            if (items.Remove(item))
+            {
+                item.Host.Parent = null;
+                item.Parent = null;
+                Relayout();
+            }
+        }
+
         internal void RemoveItemsInRow(int rowIndex)
         {
             foreach (var item in items.Where(i => i.OptionsTableLayoutItem.RowIndex == rowIndex).ToList())

@@ -69,6 +69,10 @@ namespace DevExpress.XtraLayout
 
         public bool TrimClientAreaToControl { get; set; } = true;
 
+        public DevExpress.Utils.VertAlignment ContentVertAlignment { get; set; }
+
+        public DevExpress.Utils.HorzAlignment ContentHorzAlignment { get; set; }
+
         public bool FillControlToClientArea { get; set; } = true;
 
         internal override Control Host => panel;

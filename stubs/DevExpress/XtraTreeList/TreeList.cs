@@ -14,7 +14,7 @@ using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using System.Xml.Linq;
-using DevExpress.Data;
+using DevExpress.XtraTreeList.Data;
 using DevExpress.LookAndFeel;
 using DevExpress.Utils;
 using DevExpress.XtraEditors.Controls;
@@ -182,11 +182,11 @@ namespace DevExpress.XtraTreeList
 
         public object GetDataRecordByNode(TreeListNode node) => node == null || node.SourceIndex >= source.Count ? null : source[node.SourceIndex];
 
-        /// <summary>The data row (or the row object) of the node with the id.</summary>
-        public object GetDataRow(int nodeId)
+        /// <summary>The data row of the node with the id (null when the rows are no DataRows).</summary>
+        public DataRow GetDataRow(int nodeId)
         {
             var record = nodeId >= 0 && nodeId < source.Count ? source[nodeId] : null;
-            return (record as DataRowView)?.Row ?? record;
+            return (record as DataRowView)?.Row ?? record as DataRow;
         }
 
         public TreeListNode FindNode(Predicate<TreeListNode> match) => AllNodes().FirstOrDefault(n => match(n));
@@ -283,9 +283,13 @@ namespace DevExpress.XtraTreeList
             return value == DBNull.Value ? null : value;
         }
 
+        /// <summary>
+        /// The column's value in the node's row: from CustomUnboundColumnData for an unbound column
+        /// or a column whose field the rows do not have, else from the field.
+        /// </summary>
         internal object GetNodeValue(TreeListNode node, TreeListColumn column)
         {
-            if (column.UnboundType != UnboundColumnType.Bound)
+            if (column.UnboundType != UnboundColumnType.Bound || properties.Find(column.FieldName ?? string.Empty, true) == null)
             {
                 var args = new CustomColumnDataEventArgs(column, node.SourceIndex, GetDataRecordByNode(node));
                 CustomUnboundColumnData?.Invoke(this, args);

@@ -91,7 +91,7 @@ namespace Nortavex.Controls.CRM.Documents
             var docWizard = menuItem.Add("DocumentWizard", "DocumentWizard", "documentwizard",
                 "DocumentWizard");
 
-            docWizard.set_CustomData("RibbonProperties", "group=New;groupText=New");
+            docWizard["RibbonProperties"] = "group=New;groupText=New";
             
             docWizard.OnClick += async (s, e) =>
             {
@@ -100,7 +100,7 @@ namespace Nortavex.Controls.CRM.Documents
             };
 
             var deleteItem = menuItem.Add("DeleteItem", "GridDeleteItem", "Delete", "TTTGridDeleteItem");
-            deleteItem.set_CustomData("RibbonProperties", "group=Delete;groupText=Delete");
+            deleteItem["RibbonProperties"] = "group=Delete;groupText=Delete";
             deleteItem.OnClick += async (s, e) =>
             {
                 await context.ExecuteAsInteractiveAsync(async i => { await info.documentExplorerViewController.DeleteItem(i); });
@@ -108,7 +108,7 @@ namespace Nortavex.Controls.CRM.Documents
 
             var smallMenuItem = menuItem.Add("Small", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
                 "Style_Small", "Style_Small", "Small");
-            smallMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            smallMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             smallMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Small;
             smallMenuItem.OnClick += (s, e) =>
             {
@@ -117,7 +117,7 @@ namespace Nortavex.Controls.CRM.Documents
 
             var mediumMenuItem = menuItem.Add("Medium", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
                 "Style_Regular", "Style_Regular", "Medium");
-            mediumMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            mediumMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             mediumMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Medium;
             mediumMenuItem.OnClick += (s, e) =>
             {
@@ -126,7 +126,7 @@ namespace Nortavex.Controls.CRM.Documents
 
             var largeMenuItem = menuItem.Add("Large", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
                 "Style_Large", "Style_Large", "Large");
-            largeMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            largeMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             largeMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Large;
             largeMenuItem.OnClick += (s, e) =>
             {
@@ -135,7 +135,7 @@ namespace Nortavex.Controls.CRM.Documents
 
             var extraLargeMenuItem = menuItem.Add("ExtraLarge", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
                 "Style_ExtraLarge", "Style_ExtraLarge", "ExtraLarge");
-            extraLargeMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            extraLargeMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             extraLargeMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.ExtraLarge;
             extraLargeMenuItem.OnClick += (s, e) =>
             {
@@ -144,7 +144,7 @@ namespace Nortavex.Controls.CRM.Documents
 
             var listMenuItem = menuItem.Add("List", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
                 "Style_List", "Style_List", "List");
-            listMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            listMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             listMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.List;
             listMenuItem.OnClick += (s, e) =>
             {
@@ -153,7 +153,7 @@ namespace Nortavex.Controls.CRM.Documents
 
             var tilesMenuItem = menuItem.Add("Tiles", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
                 "Style_Tiles", "Style_Tiles", "Tiles");
-            tilesMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            tilesMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             tilesMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Tiles;
             tilesMenuItem.OnClick += (s, e) =>
             {
@@ -179,7 +179,7 @@ namespace Nortavex.Controls.CRM.Documents
                     {
                         menuItem.Add("NewItem", businessObjectInfo.CurrentCaption, businessObjectInfo.PictureKey, businessObjectInfo.CurrentCaption);
                     }
-                    return new[] { menuItem["NewItem"] };
+                    return new[] { menuItem.get_Item("NewItem") };
                 }
             }
             else if (bo is BusinessObjectGroupInfo)
@@ -188,7 +188,7 @@ namespace Nortavex.Controls.CRM.Documents
                 // and captions are re-evaluated every time the toolbar is configured.
                 if (menuItem.get_KeyExists("InternalItems"))
                 {
-                    menuItem["InternalItems"].Remove();
+                    menuItem.get_Item("InternalItems").Remove();
                 }
                 var temporaryMenu = menuItem.Add("InternalItems", string.Empty);
                 // MembersGUID is split on commas, and each member's business object info is
@@ -1070,7 +1070,7 @@ namespace Nortavex.Controls.CRM.Documents
 
         private void FillMenuStripByMenuItems(ContextMenuStrip documentMenuStrip, MenuItem menus, Dictionary<string, Image> imgDic)
         {
-            foreach (var menuItem in menus["ObjectActions"].GetChildren())
+            foreach (var menuItem in menus.get_Item("ObjectActions").GetChildren())
             {
                 if (!string.IsNullOrEmpty(menuItem.CurrentCaption))
                 {

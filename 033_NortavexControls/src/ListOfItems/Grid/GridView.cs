@@ -874,8 +874,8 @@ namespace Nortavex.Controls.ListOfItems.Grid
 					FieldName = fieldName,
 					SortIndex = column.SortIndex,
 					SortOrder = column.SortOrder == ColumnSortOrder.Ascending
-						? GridColumnSortOrder.Ascending
-						: GridColumnSortOrder.Descending
+						? GridColumnSortOrder.ASC
+						: GridColumnSortOrder.DESC
 				};
 			}
 		}
@@ -1177,8 +1177,8 @@ namespace Nortavex.Controls.ListOfItems.Grid
 				Item = new DatesPeriodModelItem(),
 				Action = v =>
 				{
-					// A custom period with neither bound set is treated as a cancel.
-					if (v.Type == DatesPeriodModelItemType.Custom && v.BeginDateTime == null && v.EndDateTime == null)
+					// A fixed period with neither bound set is treated as a cancel.
+					if (v.Type == DatesPeriodModelItemType.Absolute && v.BeginDateTime == null && v.EndDateTime == null)
 					{
 						return;
 					}
@@ -1186,9 +1186,9 @@ namespace Nortavex.Controls.ListOfItems.Grid
 					GridColumnDateFilterValue filterValue;
 					switch (v.Type)
 					{
-						// Custom periods keep fixed dates. Other choices, such as today, are
+						// Fixed (absolute) periods keep their dates. Other choices, such as today, are
 						// stored as a relative type.
-						case DatesPeriodModelItemType.Custom:
+						case DatesPeriodModelItemType.Absolute:
 							filterValue = new GridColumnDateFilterAbsoluteValue
 							{
 								Begin = v.BeginDateTime,

@@ -95,7 +95,7 @@ namespace Nortavex.Controls.MenuActions.MenuItem
 
     public static bool HasKey(this OblaTec.BW2Browser.Tools.MenuItem item, string key)
     {
-      return item.KeyExists(key);
+      return item.get_KeyExists(key);
     }
     
 
@@ -107,7 +107,7 @@ namespace Nortavex.Controls.MenuActions.MenuItem
       if (!item.HasKey(key))
         return item.Add(key, captionKey);
 
-      return item[key];
+      return item.get_Item(key);
     }
 
     public static int GetIndexOfKey(this IDictionary<string, MenuActionsGroupInfo> items, string key)

@@ -40,6 +40,25 @@ namespace DevExpress.Data.Filtering
 
         internal IReadOnlyList<CriteriaOperator> Operands { get; }
 
+        private static readonly Dictionary<string, ICustomFunctionOperator> CustomFunctions = new Dictionary<string, ICustomFunctionOperator>(StringComparer.OrdinalIgnoreCase);
+
+        /// <summary>Makes the function callable by its name in every criteria evaluated afterwards.</summary>
+        public static void RegisterCustomFunction(ICustomFunctionOperator function)
+        {
+            lock (CustomFunctions)
+            {
+                CustomFunctions[function.Name] = function;
+            }
+        }
+
+        internal static ICustomFunctionOperator GetCustomFunction(string name)
+        {
+            lock (CustomFunctions)
+            {
+                return CustomFunctions.TryGetValue(name, out var function) ? function : null;
+            }
+        }
+
         /// <summary>
         /// Parses <paramref name="criteria"/>; an empty text gives null. Throws
         /// <see cref="CriteriaParserException"/> on a syntax error.

@@ -18,6 +18,12 @@ namespace DevExpress.Utils.Drawing
             Graphics.FillRectangle(brush, rectangle);
         }
 
+        /// <summary>A pen of the colour, kept for the life of the cache's graphics.</summary>
+        public Pen GetPen(Color color)
+        {
+            return new Pen(color);
+        }
+
         public void FillRectangle(Color color, Rectangle rectangle)
         {
             using (var brush = new SolidBrush(color))

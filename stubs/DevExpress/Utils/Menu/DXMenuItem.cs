@@ -25,6 +25,12 @@ namespace DevExpress.Utils.Menu
             }
         }
 
+        public DXMenuItem(string caption, EventHandler click, Image image)
+            : this(caption, click)
+        {
+            Image = image;
+        }
+
         public event EventHandler Click;
 
         public string Caption { get; set; }

@@ -4,5 +4,11 @@ namespace DevExpress.XtraEditors.Repository
 {
     public class RepositoryItemMemoEdit : RepositoryItemTextEdit
     {
+        /// <summary>The lines shown at once (0: as many as fit).</summary>
+        public int LinesCount { get; set; }
+
+        public System.Windows.Forms.Padding Padding { get; set; }
+
+        public System.Windows.Forms.Padding MaskBoxPadding { get; set; }
     }
 }

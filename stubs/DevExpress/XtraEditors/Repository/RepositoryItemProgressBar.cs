@@ -15,6 +15,10 @@ namespace DevExpress.XtraEditors.Repository
 
         public bool ShowTitle { get; set; }
 
+        public bool PercentView { get; set; } = true;
+
+        public DevExpress.XtraEditors.Controls.ProgressViewStyle ProgressViewStyle { get; set; }
+
         public override string GetDisplayText(FormatInfo format, object editValue)
         {
             if (editValue == null || editValue == DBNull.Value || Maximum <= Minimum)

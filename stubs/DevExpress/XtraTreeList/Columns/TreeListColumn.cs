@@ -1,6 +1,6 @@
 // Stand-in for DevExpress.XtraTreeList.Columns.TreeListColumn (no registry serves DevExpress): a
 // column of a TreeList; the first visible one gives the nodes' text.
-using DevExpress.Data;
+using DevExpress.XtraTreeList.Data;
 using DevExpress.Utils;
 using DevExpress.XtraEditors.Repository;
 
@@ -56,6 +56,8 @@ namespace DevExpress.XtraTreeList.Columns
         }
 
         public UnboundColumnType UnboundType { get; set; }
+
+        public DevExpress.XtraGrid.ColumnSortMode SortMode { get; set; }
 
         public FormatInfo Format { get; } = new FormatInfo();
 

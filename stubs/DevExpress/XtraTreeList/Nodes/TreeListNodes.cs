@@ -33,5 +33,16 @@ namespace DevExpress.XtraTreeList.Nodes
         }
 
         internal void ClearItems() => nodes.Clear();
+
+        /// <summary>Removes the nodes from the tree list (their rows stay in the data source).</summary>
+        public void Clear()
+        {
+            foreach (var node in nodes)
+            {
+                node.TreeNode.Remove();
+            }
+
+            nodes.Clear();
+        }
     }
 }

@@ -126,6 +126,12 @@ namespace DevExpress.Data.Filtering.Helpers
                 case "len":
                     return Text(0)?.Length;
                 default:
+                    var custom = CriteriaOperator.GetCustomFunction(name);
+                    if (custom != null)
+                    {
+                        return custom.Evaluate(arguments);
+                    }
+
                     throw new InvalidOperationException("Unknown function " + name);
             }
         }

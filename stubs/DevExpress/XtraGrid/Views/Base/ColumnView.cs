@@ -148,6 +148,8 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public object GetFocusedRow() => GetRow(focusedRowHandle);
 
+        public object FocusedRowObject => GetFocusedRow();
+
         public DataRow GetFocusedDataRow() => GetDataRow(focusedRowHandle);
 
         /// <summary>The row's index in the data source, or -1.</summary>
@@ -435,6 +437,12 @@ namespace DevExpress.XtraGrid.Views.Base
         internal virtual void OnRowPrePaint(DataGridViewRowPrePaintEventArgs e)
         {
         }
+
+        internal virtual void OnRowPostPaint(DataGridViewRowPostPaintEventArgs e)
+        {
+        }
+
+        public bool IsMultiSelect => OptionsSelection.MultiSelect;
 
         internal virtual void OnCellMouseClick(DataGridViewCellMouseEventArgs e)
         {

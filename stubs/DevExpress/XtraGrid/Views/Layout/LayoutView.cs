@@ -1,6 +1,7 @@
 // Stand-in for DevExpress.XtraGrid.Views.Layout.LayoutView (no registry serves DevExpress): the card
 // view of a GridControl. The stand-in shows each card as a row of the grid's DataGridView; a click
 // on a card raises CardClick and, on a field, FieldValueClick.
+using System;
 using System.Drawing;
 using System.Windows.Forms;
 using DevExpress.Utils;
@@ -27,6 +28,67 @@ namespace DevExpress.XtraGrid.Views.Layout
 
         public event CardClickEventHandler CardClick;
         public event FieldValueClickEventHandler FieldValueClick;
+        public event LayoutViewCardCaptionImageEventHandler CustomCardCaptionImage;
+        public event RowObjectCustomDrawEventHandler CustomDrawCardBackground;
+
+        /// <summary>The layout every card follows.</summary>
+        public LayoutViewCard TemplateCard { get; } = new LayoutViewCard();
+
+        /// <summary>What lies under the point: a card's caption (its row header), a field or nothing.</summary>
+        public LayoutViewHitInfo CalcHitInfo(Point point)
+        {
+            var info = new LayoutViewHitInfo();
+            if (GridControl == null)
+            {
+                return info;
+            }
+
+            var hit = GridControl.HitTest(point.X, point.Y);
+            info.RowHandle = hit.RowIndex >= 0 ? hit.RowIndex : InvalidRowHandle;
+            info.Column = hit.ColumnIndex >= 0 ? GridControl.Columns[hit.ColumnIndex].Tag as GridColumn : null;
+            info.HitTest = hit.Type == DataGridViewHitTestType.RowHeader ? LayoutViewHitTest.CardCaption
+                : hit.Type == DataGridViewHitTestType.Cell ? LayoutViewHitTest.FieldValue : LayoutViewHitTest.None;
+            return info;
+        }
+
+        internal override void OnRowPrePaint(DataGridViewRowPrePaintEventArgs e)
+        {
+            GridControl.RowHeadersVisible = OptionsView.ShowCardCaption;
+            if (CustomDrawCardBackground == null)
+            {
+                return;
+            }
+
+            var args = new RowObjectCustomDrawEventArgs(new DevExpress.Utils.Drawing.GraphicsCache(e.Graphics), e.RowBounds, e.RowIndex);
+            CustomDrawCardBackground(this, args);
+            if (args.Handled)
+            {
+                e.PaintParts &= ~(DataGridViewPaintParts.Background | DataGridViewPaintParts.SelectionBackground);
+            }
+        }
+
+        /// <summary>Paints the card caption (CardCaptionFormat, {0}: the card's number) and its image in the row header.</summary>
+        internal override void OnRowPostPaint(DataGridViewRowPostPaintEventArgs e)
+        {
+            if (!OptionsView.ShowCardCaption || GridControl.RowHeadersWidth <= 0)
+            {
+                return;
+            }
+
+            var header = new Rectangle(e.RowBounds.X, e.RowBounds.Y, GridControl.RowHeadersWidth, e.RowBounds.Height);
+            var args = new LayoutViewCardCaptionImageEventArgs(e.RowIndex);
+            CustomCardCaptionImage?.Invoke(this, args);
+            var x = header.X + 2;
+            if (args.Image != null)
+            {
+                var size = Math.Min(header.Height - 4, args.Image.Height);
+                e.Graphics.DrawImage(args.Image, new Rectangle(x, header.Y + (header.Height - size) / 2, size, size));
+                x += size + 2;
+            }
+
+            var caption = string.IsNullOrEmpty(CardCaptionFormat) ? string.Empty : string.Format(CardCaptionFormat.Replace("{0}", (e.RowIndex + 1).ToString()).Replace("{1}", RowCount.ToString()));
+            TextRenderer.DrawText(e.Graphics, caption, GridControl.Font, new Rectangle(x, header.Y, header.Right - x, header.Height), GridControl.ForeColor, TextFormatFlags.VerticalCenter | TextFormatFlags.EndEllipsis);
+        }
 
         public LayoutViewOptionsView OptionsView { get; } = new LayoutViewOptionsView();
 
@@ -131,5 +193,7 @@ namespace DevExpress.XtraGrid.Views.Layout
         public AppearanceObject ViewBackground { get; } = new AppearanceObject();
 
         public AppearanceObject SelectedCardCaption { get; } = new AppearanceObject();
+
+        public AppearanceObject SeparatorLine { get; } = new AppearanceObject();
     }
 }

@@ -6,5 +6,7 @@ namespace DevExpress.XtraGrid.Views.Layout
 {
     public class LayoutViewField : LayoutControlItem
     {
+        /// <summary>The width the field's editor asks for on the card.</summary>
+        public int EditorPreferredWidth { get; set; }
     }
 }

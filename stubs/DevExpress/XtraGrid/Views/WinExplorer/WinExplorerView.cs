@@ -113,7 +113,7 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
 
         public bool CacheThumbnails { get; set; } = true;
 
-        public bool AnimationType { get; set; }
+        public DevExpress.Utils.ImageContentAnimationType AnimationType { get; set; }
     }
 
     public class WinExplorerViewAppearances

@@ -1,0 +1,81 @@
+// Stand-in for the card template, hit test and event arguments of
+// DevExpress.XtraGrid.Views.Layout.LayoutView (no registry serves DevExpress).
+using System;
+using System.Drawing;
+using DevExpress.Utils.Drawing;
+using DevExpress.XtraGrid.Columns;
+using DevExpress.XtraLayout;
+
+namespace DevExpress.XtraGrid.Views.Layout
+{
+    /// <summary>The layout group every card of a LayoutView follows.</summary>
+    public class LayoutViewCard : LayoutControlGroup
+    {
+    }
+
+    public enum LayoutViewHitTest
+    {
+        None,
+        Card,
+        CardCaption,
+        FieldValue,
+        FieldCaption,
+    }
+
+    public class LayoutViewHitInfo
+    {
+        public LayoutViewHitTest HitTest { get; set; }
+
+        public int RowHandle { get; set; } = int.MinValue;
+
+        public GridColumn Column { get; set; }
+
+        public bool InCard => RowHandle >= 0;
+
+        public bool InCardCaption => HitTest == LayoutViewHitTest.CardCaption;
+
+        public bool InField => HitTest == LayoutViewHitTest.FieldValue || HitTest == LayoutViewHitTest.FieldCaption;
+
+        public bool InFieldValue => HitTest == LayoutViewHitTest.FieldValue;
+    }
+
+    public class LayoutViewCardCaptionImageEventArgs : EventArgs
+    {
+        public LayoutViewCardCaptionImageEventArgs(int rowHandle)
+        {
+            RowHandle = rowHandle;
+        }
+
+        public int RowHandle { get; }
+
+        public Image Image { get; set; }
+    }
+
+    public delegate void LayoutViewCardCaptionImageEventHandler(object sender, LayoutViewCardCaptionImageEventArgs e);
+}
+
+namespace DevExpress.XtraGrid.Views.Base
+{
+    /// <summary>A row (card) being painted; a handler that paints it sets Handled.</summary>
+    public class RowObjectCustomDrawEventArgs : EventArgs
+    {
+        public RowObjectCustomDrawEventArgs(GraphicsCache cache, Rectangle bounds, int rowHandle)
+        {
+            Cache = cache;
+            Bounds = bounds;
+            RowHandle = rowHandle;
+        }
+
+        public GraphicsCache Cache { get; }
+
+        public Graphics Graphics => Cache.Graphics;
+
+        public Rectangle Bounds { get; }
+
+        public int RowHandle { get; }
+
+        public bool Handled { get; set; }
+    }
+
+    public delegate void RowObjectCustomDrawEventHandler(object sender, RowObjectCustomDrawEventArgs e);
+}
