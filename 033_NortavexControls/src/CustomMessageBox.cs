@@ -31,8 +31,8 @@ namespace Nortavex.Controls
 		private readonly IDictionary<MessageBoxStyle, string> iconNames = new Dictionary<MessageBoxStyle, string>
 		{
 			{ MessageBoxStyle.Information, "msgbox4" },
-			{ MessageBoxStyle.Warning, "msgbox1" },
-			{ MessageBoxStyle.Error, "msgbox2" },
+			{ MessageBoxStyle.Exclamation, "msgbox1" },
+			{ MessageBoxStyle.Critical, "msgbox2" },
 			{ MessageBoxStyle.Question, "msgbox3" },
 		};
 		/// <summary>
@@ -43,25 +43,25 @@ namespace Nortavex.Controls
 			new Dictionary<MessageBoxButtonStyle, Func<CustomMessageBox, Buttons>>
 		{
 			{
-				MessageBoxButtonStyle.OK,
+				MessageBoxButtonStyle.OKOnly,
 				(owner) => new Buttons
 				{
-					new Button("ok", owner, MessageBoxButton.Ok)
+					new Button("ok", owner, MessageBoxButton.OK)
 				}
 			},
 			{
 				MessageBoxButtonStyle.OKCancel,
 				(owner) => new Buttons
 				{
-					new Button("ok", owner, MessageBoxButton.Ok),
+					new Button("ok", owner, MessageBoxButton.OK),
 					new Button("cancel", owner, MessageBoxButton.Cancel),
 				}
 			},
 			{
-				MessageBoxButtonStyle.CancelOk,
+				MessageBoxButtonStyle.OkCancel_DefaultCancel,
 				(owner) => new Buttons(1)
 				{
-					new Button("ok", owner, MessageBoxButton.Ok),
+					new Button("ok", owner, MessageBoxButton.OK),
 					new Button("cancel", owner, MessageBoxButton.Cancel),
 				}
 			},
@@ -83,7 +83,7 @@ namespace Nortavex.Controls
 				}
 			},
 			{
-				MessageBoxButtonStyle.NoYesCancel,
+				MessageBoxButtonStyle.YesNoCancel_DefaultNo,
 				(owner) => new Buttons(1)
 				{
 					new Button("yes", owner, MessageBoxButton.Yes),
@@ -92,7 +92,7 @@ namespace Nortavex.Controls
 				}
 			},
 			{
-				MessageBoxButtonStyle.YesNoCancelAll,
+				MessageBoxButtonStyle.YesNoCancelYesToAllNoToAll,
 				(owner) => new Buttons
 				{
 					new Button("yes", owner, MessageBoxButton.Yes),

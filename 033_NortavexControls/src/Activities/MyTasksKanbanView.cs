@@ -648,7 +648,7 @@ namespace Nortavex.Controls.Activities
             refreshMenuItem.OnClick += async (s, e) => await LoadData();
 
             int newCellCell = this.ToolBar.AddCell();
-            this.ToolBar.Add(refreshMenuItem, cell: newCellCell);
+            this.ToolBar.Add(refreshMenuItem, Cell: newCellCell);
 
             var searchMenuItem = allControls.Add("RefreshSearch", "GridRefreshSearch", "search", "GridRefreshSearch");
             searchMenuItem.OnClick += this.SBtn_OnClick;
@@ -657,10 +657,10 @@ namespace Nortavex.Controls.Activities
             this.searchTextControl.PropertyChanged += this.SearchTextControl_PropertyChanged; ;
 
             newCellCell = this.ToolBar.AddCell();
-            this.ToolBar.Add(searchMenuItem, cell: newCellCell);
+            this.ToolBar.Add(searchMenuItem, Cell: newCellCell);
 
             newCellCell = this.ToolBar.AddCell();
-            this.ToolBar.Add(this.searchTextControl, cell: newCellCell);
+            this.ToolBar.Add(this.searchTextControl, Cell: newCellCell);
         }
 
         /// <summary>
@@ -698,7 +698,7 @@ namespace Nortavex.Controls.Activities
         /// <param name="PropertyName">The name of the menu item property that changed (only <c>Text</c> is handled).</param>
         private void SearchTextControl_PropertyChanged(MenuItem sender, string PropertyName)
         {
-            if (PropertyName == nameof(sender.Text))
+            if (PropertyName == nameof(InputMenuItem.Text))
             {
                 // The cleaned text is kept for the next LoadData and is also applied at once as
                 // the grid's find filter.
@@ -824,7 +824,7 @@ namespace Nortavex.Controls.Activities
             {
                 // The item is opened from the cache only to build its actions and is always closed
                 // in finally.
-                m_bi = hostControl.Container.BusinessItem.OpenItem(actionsObjectInfo.ItemId, BusinessItem.OpenStyle.Cache);
+                m_bi = hostControl.Container.BusinessItem.OpenItem(actionsObjectInfo.ItemId, BusinessItem.OpenStyle.Normal);
                 ObjectActions.AddObjectActions(m_bi, actionsObjectInfo.BusinessObjectInfo, actionsObjectInfo.ItemId, mi, new Hashtable(), new ObjectActions.ObjectActionsRequestContext(false, false, false), this);
             }
             catch

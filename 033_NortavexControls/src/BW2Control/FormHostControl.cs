@@ -124,7 +124,7 @@ namespace Nortavex.Controls.BW2Control
                 // closed last.
                 this.host?.DeActivateChain();
                 this.host?.Dispose();
-                this.container?.Dispose();
+                ((System.IDisposable)this.container)?.Dispose();
                 if (item != null)
                   {
                         item.Close();

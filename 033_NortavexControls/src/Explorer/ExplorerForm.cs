@@ -501,7 +501,7 @@ namespace Nortavex.Controls.Explorer
             // Only free-standing, visible, live windows count: owned or parented forms close with
             // their owner, and tooltip forms are not real windows. The count is passed to
             // CanCloseApplicationFunc so the question can mention how many other windows are open.
-            List<Form> openedOtherForms = Application.OpenForms?.Cast<Form>()
+            List<Form> openedOtherForms = System.Windows.Forms.Application.OpenForms?.Cast<Form>()
                 .Where(i => i != this && i.Owner == null && i.Parent == null && i.Visible && !i.IsDisposed && !i.Disposing &&
                             !(i is TooltipForm)).ToList();
 

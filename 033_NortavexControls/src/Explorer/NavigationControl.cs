@@ -411,7 +411,7 @@ namespace Nortavex.Controls.Explorer {
 			var itemsPopupMenu = (sender as PopupMenu).Activator as NavBarControl;
 			// The menu is shared by both nav bars. The Activator tells which one was
 			// right-clicked, and the hit test finds the link under the cursor.
-			NavBarHitInfo hintInfo = itemsPopupMenu.CalcHitInfo(itemsPopupMenu.PointToClient(Control.MousePosition));
+			NavBarHitInfo hintInfo = itemsPopupMenu.CalcHitInfo(itemsPopupMenu.PointToClient(System.Windows.Forms.Control.MousePosition));
 			if (!hintInfo.InLink) {
 				e.Cancel = true;
 				return;

@@ -64,7 +64,7 @@ namespace Nortavex.Controls.Explorer
 
             // Takes the first open ExplorerForm; GetFormLocation and OnEditValueChanged
             // dereference mainForm, so one must be open.
-            foreach (var form in Application.OpenForms)
+            foreach (var form in System.Windows.Forms.Application.OpenForms)
             {
                 if (form is ExplorerForm explorerForm)
                 {

@@ -12,6 +12,21 @@ namespace DevExpress.LookAndFeel
 
         public bool UseDefaultLookAndFeel { get; set; } = true;
 
+        public event System.EventHandler StyleChanged;
+
+        /// <summary>Paints flat: the Flat style, not the default look and feel.</summary>
+        public void SetFlatStyle()
+        {
+            Style = LookAndFeelStyle.Flat;
+            UseDefaultLookAndFeel = false;
+            OnStyleChanged();
+        }
+
+        internal void OnStyleChanged()
+        {
+            StyleChanged?.Invoke(this, System.EventArgs.Empty);
+        }
+
         public LookAndFeelStyle Style { get; set; } = LookAndFeelStyle.Skin;
 
         public string SkinName { get; set; }

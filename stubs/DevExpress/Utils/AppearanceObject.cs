@@ -6,7 +6,8 @@ namespace DevExpress.Utils
 {
     public class AppearanceObject
     {
-        public static Font DefaultFont => System.Windows.Forms.Control.DefaultFont;
+        /// <summary>The font elements are painted with unless their appearance sets one.</summary>
+        public static Font DefaultFont { get; set; } = System.Windows.Forms.Control.DefaultFont;
 
         public Color BackColor { get; set; }
 

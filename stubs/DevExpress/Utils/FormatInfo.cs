@@ -10,6 +10,12 @@ namespace DevExpress.Utils
 
         public string FormatString { get; set; } = string.Empty;
 
+        public void Assign(FormatInfo info)
+        {
+            FormatType = info.FormatType;
+            FormatString = info.FormatString;
+        }
+
         /// <summary>Formats a value as the stand-in controls display it.</summary>
         public string GetDisplayText(object value)
         {

@@ -19,7 +19,7 @@ namespace DevExpress.XtraEditors
         public new object EditValue
         {
             get => (SelectedItem as ImageComboBoxItem)?.Value;
-            set => base.EditValue = Properties.Items.OfType<ImageComboBoxItem>().FirstOrDefault(i => Equals(i.Value, value));
+            set => base.EditValue = Properties.Items.FirstOrDefault(i => Equals(i.Value, value));
         }
     }
 }

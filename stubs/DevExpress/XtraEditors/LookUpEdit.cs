@@ -27,6 +27,13 @@ namespace DevExpress.XtraEditors
 
         public bool PopupShowing => DroppedDown;
 
+        /// <summary>NoBorder draws the list flat.</summary>
+        public BorderStyles BorderStyle
+        {
+            get => FlatStyle == FlatStyle.Flat ? BorderStyles.NoBorder : BorderStyles.Default;
+            set => FlatStyle = value == BorderStyles.NoBorder ? FlatStyle.Flat : FlatStyle.Standard;
+        }
+
         public object EditValue
         {
             get => SelectedIndex < 0 ? pendingValue : SelectedValue;

@@ -8,6 +8,8 @@ namespace DevExpress.XtraEditors
 {
     public class SimpleButtonImageOptions
     {
+        public ImageLocation Location { get; set; }
+
         private readonly Button owner;
 
         internal SimpleButtonImageOptions(Button owner)

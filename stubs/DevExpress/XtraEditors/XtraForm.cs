@@ -11,6 +11,39 @@ namespace DevExpress.XtraEditors
     {
         public UserLookAndFeel LookAndFeel { get; } = new UserLookAndFeel();
 
+        public FormIconOptions IconOptions => iconOptions ?? (iconOptions = new FormIconOptions(this));
+
+        /// <summary>False: the caption shows no close button (the window class asks for none).</summary>
+        public bool CloseBox
+        {
+            get => closeBox;
+            set
+            {
+                closeBox = value;
+                if (IsHandleCreated)
+                {
+                    RecreateHandle();
+                }
+            }
+        }
+
+        private FormIconOptions iconOptions;
+        private bool closeBox = true;
+
+        protected override CreateParams CreateParams
+        {
+            get
+            {
+                var parameters = base.CreateParams;
+                if (!closeBox)
+                {
+                    parameters.ClassStyle |= 0x200; // CS_NOCLOSE
+                }
+
+                return parameters;
+            }
+        }
+
         /// <summary>The painter of the form's border (from CreateFormBorderPainter).</summary>
         protected FormPainter FormPainter { get; private set; }
 

@@ -71,6 +71,8 @@ namespace DevExpress.XtraGrid
 
         public bool ShowOnlyPredefinedDetails { get; set; }
 
+        public DevExpress.LookAndFeel.UserLookAndFeel LookAndFeel { get; } = new DevExpress.LookAndFeel.UserLookAndFeel();
+
         public new object DataSource
         {
             get => dataSource;

@@ -105,6 +105,11 @@ namespace DevExpress.XtraLayout
             return true;
         }
 
+        public bool Move(BaseLayoutItem target, InsertType insertType)
+        {
+            return Move(target, insertType, MoveType.Inside);
+        }
+
         public bool Move(DevExpress.XtraLayout.Customization.LayoutItemDragController controller)
         {
             return Move(controller.Target, controller.InsertType, MoveType.Inside);

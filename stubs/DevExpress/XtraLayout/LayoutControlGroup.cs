@@ -194,6 +194,11 @@ namespace DevExpress.XtraLayout
             return AddItem(text, control, baseItem, InsertType.Bottom);
         }
 
+        public LayoutControlItem AddItem(LayoutControlItem newItem, BaseLayoutItem baseItem)
+        {
+            return AddItem(newItem, baseItem, InsertType.Bottom);
+        }
+
         public LayoutControlItem AddItem(LayoutControlItem newItem)
         {
             Insert(newItem, null, InsertType.Bottom);

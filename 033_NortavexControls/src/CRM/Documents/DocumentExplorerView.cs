@@ -106,7 +106,7 @@ namespace Nortavex.Controls.CRM.Documents
                 await context.ExecuteAsInteractiveAsync(async i => { await info.documentExplorerViewController.DeleteItem(i); });
             };
 
-            var smallMenuItem = menuItem.Add("Small", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var smallMenuItem = menuItem.Add("Small", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_Small", "Style_Small", "Small");
             smallMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             smallMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Small;
@@ -115,7 +115,7 @@ namespace Nortavex.Controls.CRM.Documents
                 ChangeViewStyle(WinExplorerViewStylesEnum.Small);
             };
 
-            var mediumMenuItem = menuItem.Add("Medium", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var mediumMenuItem = menuItem.Add("Medium", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_Regular", "Style_Regular", "Medium");
             mediumMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             mediumMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Medium;
@@ -124,7 +124,7 @@ namespace Nortavex.Controls.CRM.Documents
                 ChangeViewStyle(WinExplorerViewStylesEnum.Medium);
             };
 
-            var largeMenuItem = menuItem.Add("Large", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var largeMenuItem = menuItem.Add("Large", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_Large", "Style_Large", "Large");
             largeMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             largeMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Large;
@@ -133,7 +133,7 @@ namespace Nortavex.Controls.CRM.Documents
                 ChangeViewStyle(WinExplorerViewStylesEnum.Large);
             };
 
-            var extraLargeMenuItem = menuItem.Add("ExtraLarge", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var extraLargeMenuItem = menuItem.Add("ExtraLarge", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_ExtraLarge", "Style_ExtraLarge", "ExtraLarge");
             extraLargeMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             extraLargeMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.ExtraLarge;
@@ -142,7 +142,7 @@ namespace Nortavex.Controls.CRM.Documents
                 ChangeViewStyle(WinExplorerViewStylesEnum.ExtraLarge);
             };
 
-            var listMenuItem = menuItem.Add("List", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var listMenuItem = menuItem.Add("List", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_List", "Style_List", "List");
             listMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             listMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.List;
@@ -151,7 +151,7 @@ namespace Nortavex.Controls.CRM.Documents
                 ChangeViewStyle(WinExplorerViewStylesEnum.List);
             };
 
-            var tilesMenuItem = menuItem.Add("Tiles", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var tilesMenuItem = menuItem.Add("Tiles", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_Tiles", "Style_Tiles", "Tiles");
             tilesMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             tilesMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Tiles;
@@ -295,14 +295,14 @@ namespace Nortavex.Controls.CRM.Documents
 
                 // Keys with no matching menu item in the host menu are skipped, so items that were
                 // never created do not yield null entries.
-                menuItems.AddRange(menuKeys.Where(menuKey => hostControl.MenuItem[menuKey] != null)
-                    .Select(menuKey => hostControl.MenuItem[menuKey]));
+                menuItems.AddRange(menuKeys.Where(menuKey => hostControl.MenuItem.get_Item(menuKey) != null)
+                    .Select(menuKey => hostControl.MenuItem.get_Item(menuKey)));
 
                 return menuItems;
             }
 
-            menuItems.AddRange(GetSupportedMenuKeys().Where(menuKey => hostControl.MenuItem[menuKey] != null && menuKey != "ObjectActions")
-                .Select(menuKey => hostControl.MenuItem[menuKey]));
+            menuItems.AddRange(GetSupportedMenuKeys().Where(menuKey => hostControl.MenuItem.get_Item(menuKey) != null && menuKey != "ObjectActions")
+                .Select(menuKey => hostControl.MenuItem.get_Item(menuKey)));
 
             return menuItems;
         }
@@ -692,7 +692,7 @@ namespace Nortavex.Controls.CRM.Documents
                         {
                             return;
                         }
-                        viewList.Remove(p => p.ItemId.Id.Equals(dataRowKey));
+                        viewList.RemoveAll(p => p.ItemId.Id.Equals(dataRowKey));
                     }
                     finally
                     {
@@ -807,7 +807,7 @@ namespace Nortavex.Controls.CRM.Documents
 
         private async void SearchTextControl_PropertyChanged(MenuItem sender, string PropertyName)
         {
-            if (PropertyName == nameof(MenuItem.Text))
+            if (PropertyName == nameof(InputMenuItem.Text))
             {
                 // Any change to the search text clears the selected item and folder, then reloads.
                 // The search therefore runs across all folders, not within the current one.

@@ -217,7 +217,7 @@ namespace Nortavex.Controls.Preview.Account
                     var askResult = interactive.Ask(new AskInformationInfo<YesNoResult>()
                         {
                             Title = oldModel.CompanyName,
-                            Message = nameof(Res.ItemChangedSave)
+                            Message = "ItemChangedSave"
                         });
 
                     switch (askResult)

@@ -83,8 +83,14 @@ namespace DevExpress.Utils.VisualEffects
     }
 
     /// <summary>An element drawn by an AdornerUIManager over its target.</summary>
-    public abstract class AdornerElement
+    public abstract class AdornerElement : IDisposable
     {
+        public void Dispose()
+        {
+            (TargetElement as Control)?.Invalidate();
+            TargetElement = null;
+        }
+
         public object TargetElement { get; set; }
 
         public bool Visible { get; set; } = true;

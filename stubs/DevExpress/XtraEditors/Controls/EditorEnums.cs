@@ -48,6 +48,7 @@ namespace DevExpress.XtraEditors.Controls
         Standard,
         RadioButton,
         SvgCheckBox,
+        SvgCheckBox1,
         Custom,
     }
 }

@@ -10,13 +10,20 @@ namespace DevExpress.XtraEditors.Repository
 {
     public class RepositoryItemImageComboBox : RepositoryItemComboBox
     {
+        public RepositoryItemImageComboBox()
+        {
+            Items = new ImageComboBoxItemCollection(base.Items);
+        }
+
+        public new ImageComboBoxItemCollection Items { get; }
+
         public object SmallImages { get; set; }
 
         public object LargeImages { get; set; }
 
         public override string GetDisplayText(FormatInfo format, object editValue)
         {
-            var item = Items.OfType<ImageComboBoxItem>().FirstOrDefault(i => Equals(i.Value, editValue) || (editValue != null && i.Value != null && Equals(Convert.ToString(i.Value), Convert.ToString(editValue))));
+            var item = Items.FirstOrDefault(i => Equals(i.Value, editValue) || (editValue != null && i.Value != null && Equals(Convert.ToString(i.Value), Convert.ToString(editValue))));
             return item != null ? item.Description : base.GetDisplayText(format, editValue);
         }
     }

@@ -7,7 +7,12 @@ namespace DevExpress.XtraGrid.Columns
 {
     public class LayoutViewColumn : GridColumn
     {
-        public LayoutViewField LayoutViewField { get; } = new LayoutViewField();
+        public LayoutViewColumn()
+        {
+            LayoutViewField = new LayoutViewField { Column = this };
+        }
+
+        public LayoutViewField LayoutViewField { get; }
 
         public ShowButtonModeEnum ShowButtonMode { get; set; }
     }

@@ -85,6 +85,8 @@ namespace DevExpress.XtraTreeList.Columns
         public bool AllowFocus { get; set; } = true;
 
         public bool ShowInCustomizationForm { get; set; } = true;
+
+        public bool FixedWidth { get; set; }
     }
 
     public class TreeListColumnImageOptions

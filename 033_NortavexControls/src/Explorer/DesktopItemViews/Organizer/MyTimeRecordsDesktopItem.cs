@@ -122,7 +122,7 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer
         {
             if (e.ObjectInfo is SchedulerHeader header)
             {
-                var info = _callAppearanceInfos.Where(x => x.Indication == OblaTec.BW2Browser.Skin.CalendarIndication.Global)
+                var info = _callAppearanceInfos.Where(x => x.Indication == OblaTec.BW2Browser.Skin.CalendarIndication.Default)
                         .FirstOrDefault(x => x.TimeInterval.Equals(header.Interval));
                 if (info != null)
                     header.Caption = $"{info.Text} ({header.Interval.Start.Date.ToShortDateString()})";

@@ -23,7 +23,7 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer
                 Strings.InStr(this.skin.ControlSkin.ToString(), "BW2DefaultSkin", CompareMethod.Text) > 0)
                 return;
 
-            var style = this.skin.ControlSkin.GetCalendarStyle(CalendarIndication.Regular);
+            var style = this.skin.ControlSkin.GetCalendarStyle(CalendarIndication.Default);
             BorderColor = style.BorderColor;
             BorderFillColor = style.BorderFillColor;
             BackGroundColor = style.BackgroundColor;

@@ -35,6 +35,10 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public Graphics Graphics => paint.Graphics;
 
+        public DevExpress.Utils.Drawing.GraphicsCache Cache => cache ?? (cache = new DevExpress.Utils.Drawing.GraphicsCache(paint.Graphics));
+
+        private DevExpress.Utils.Drawing.GraphicsCache cache;
+
         public Rectangle Bounds => paint.CellBounds;
 
         public bool Handled { get; set; }

@@ -115,7 +115,10 @@ namespace DevExpress.XtraGrid.Views.Grid
                 ApplyPredefined(rule.Rule as FormatConditionRuleExpression, appearance);
             }
 
-            RowStyle?.Invoke(this, new RowStyleEventArgs(e.RowIndex, appearance));
+            var state = (e.RowIndex % 2 == 0 ? GridRowCellState.Even : GridRowCellState.Odd)
+                | (e.RowIndex == FocusedRowHandle ? GridRowCellState.Focused | (GridControl.Focused ? GridRowCellState.GridFocused : 0) : 0)
+                | ((e.State & DataGridViewElementStates.Selected) != 0 ? GridRowCellState.Selected : 0);
+            RowStyle?.Invoke(this, new RowStyleEventArgs(e.RowIndex, appearance, state));
             var style = GridControl.Rows[e.RowIndex].DefaultCellStyle;
             style.BackColor = appearance.BackColor;
             style.ForeColor = appearance.ForeColor;

@@ -7,11 +7,14 @@ namespace DevExpress.XtraGrid.Views.Grid
 {
     public class RowStyleEventArgs : EventArgs
     {
-        public RowStyleEventArgs(int rowHandle, AppearanceObject appearance)
+        public RowStyleEventArgs(int rowHandle, AppearanceObject appearance, DevExpress.XtraGrid.Views.Grid.ViewInfo.GridRowCellState state)
         {
             RowHandle = rowHandle;
             Appearance = appearance;
+            State = state;
         }
+
+        public DevExpress.XtraGrid.Views.Grid.ViewInfo.GridRowCellState State { get; }
 
         public int RowHandle { get; }
 

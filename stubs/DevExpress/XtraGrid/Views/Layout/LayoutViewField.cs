@@ -8,5 +8,10 @@ namespace DevExpress.XtraGrid.Views.Layout
     {
         /// <summary>The width the field's editor asks for on the card.</summary>
         public int EditorPreferredWidth { get; set; }
+
+        /// <summary>The column whose values the field shows.</summary>
+        public DevExpress.XtraGrid.Columns.GridColumn Column { get; internal set; }
+
+        public string FieldName => Column?.FieldName;
     }
 }

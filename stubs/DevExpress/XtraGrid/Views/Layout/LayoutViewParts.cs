@@ -30,6 +30,8 @@ namespace DevExpress.XtraGrid.Views.Layout
 
         public GridColumn Column { get; set; }
 
+        public LayoutViewField HitField => (Column as LayoutViewColumn)?.LayoutViewField;
+
         public bool InCard => RowHandle >= 0;
 
         public bool InCardCaption => HitTest == LayoutViewHitTest.CardCaption;
@@ -75,6 +77,17 @@ namespace DevExpress.XtraGrid.Views.Base
         public int RowHandle { get; }
 
         public bool Handled { get; set; }
+
+        /// <summary>Paints the card's background as usual.</summary>
+        public void DefaultDraw()
+        {
+            using (var brush = new SolidBrush(System.Drawing.SystemColors.Window))
+            {
+                Graphics.FillRectangle(brush, Bounds);
+            }
+
+            Handled = true;
+        }
     }
 
     public delegate void RowObjectCustomDrawEventHandler(object sender, RowObjectCustomDrawEventArgs e);

@@ -64,6 +64,13 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public KanbanGroup GetKanbanGroupByValue(object value) => OptionsKanban.Groups.FirstOrDefault(g => Equals(g.GroupValue, value));
 
+        /// <summary>The number of tiles in the Kanban group (0 for no group).</summary>
+        public int GetChildRowCount(KanbanGroup group)
+        {
+            var column = ColumnSet.GroupColumn;
+            return group == null || column == null ? 0 : Enumerable.Range(0, RowCount).Count(h => Equals(GetRowCellValue(h, column), group.GroupValue));
+        }
+
         /// <summary>The number of tiles in the Kanban group whose group value is that of the row.</summary>
         public int GetChildRowCount(int rowHandle)
         {

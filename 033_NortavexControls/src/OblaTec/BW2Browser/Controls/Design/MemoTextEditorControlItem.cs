@@ -20,13 +20,13 @@ namespace OblaTec.BW2Browser.Controls.Design
         protected override void OnCreate()
         {
             // add properties
-            this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
+            this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
             // The list of properties shown in the designer for the memo editor.
-            this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
-            this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.Number, true, PropertyInfo.ContentType.NA, 0);
-            this.Properties.Add("ReadOnly", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.NA, 0);
+            this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("ReadOnly", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
             // This name is spelled "Spellchecker", while the controls use SpellCheckerActive.
-            this.Properties.Add("SpellcheckerActive", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.NA, 0);
+            this.Properties.Add("SpellcheckerActive", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
 		}
 	}
 }

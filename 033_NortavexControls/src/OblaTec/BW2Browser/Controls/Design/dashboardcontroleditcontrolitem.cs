@@ -22,13 +22,13 @@ namespace OblaTec.BW2Browser.Controls.Design
         protected override void OnCreate()
 		{
 			// add properties
-            this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
+            this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
             // These names presumably have to match the control's property names for the designer
             // to bind them.
-            this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
+            this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
 			// CaptionWidth is exposed as a Number and stored as an Int32 in the layout stream.
-			this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.Number, true, PropertyInfo.ContentType.NA, 0);
-			this.Properties.Add("DesignerActive", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.NA, 0);
+			this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+			this.Properties.Add("DesignerActive", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
 		}
 	}
 }

@@ -27,10 +27,10 @@ namespace OblaTec.BW2Browser.Controls.Design
 		{
 			// add properties
 			
-			this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
+			this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
 			// The HTML editor exposes only the binding and caption settings.
-			this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
-			this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.Number, true, PropertyInfo.ContentType.NA, 0);
+			this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+			this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
 		}
 
 		#endregion

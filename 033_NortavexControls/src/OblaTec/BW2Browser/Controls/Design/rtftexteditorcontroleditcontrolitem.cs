@@ -32,20 +32,20 @@ namespace OblaTec.BW2Browser.Controls.Design
 
 			// TextFormat is added before its list is assigned, because the indexer below needs the
 			// entry to exist.
-			this.Properties.Add("TextFormat", BusinessProperty.BusinessPropertyDataTypeEnum.Number, true, PropertyInfo.ContentType.NA, 0);
+			this.Properties.Add("TextFormat", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
 			// The list is built from the FormatType enum, so the designer offers only valid format
 			// values.
 			this.Properties["TextFormat"].ListItems = objListItems;
 			
 			// add properties
-			this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
-			this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
-			this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.Number, true, PropertyInfo.ContentType.NA, 0);
-			this.Properties.Add("ReadOnly", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.NA, 0);
+			this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+			this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+			this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+			this.Properties.Add("ReadOnly", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
 			// The property name here is DetectUrls, while the layout stream stores
 			// HyperlinksActive.
-			this.Properties.Add("DetectUrls", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.NA, 0);
-            this.Properties.Add("SpellcheckerActive", BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, PropertyInfo.ContentType.NA, 0);
+			this.Properties.Add("DetectUrls", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("SpellcheckerActive", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, PropertyInfo.ContentType.ctNormal, 0);
 		}
 
 		#endregion

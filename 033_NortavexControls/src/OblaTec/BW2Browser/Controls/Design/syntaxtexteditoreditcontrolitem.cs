@@ -31,14 +31,14 @@ namespace OblaTec.BW2Browser.Controls.Design
 			Tools.ListItems objListItems = new Tools.ListItems(Nortavex.Controls.SyntaxTextEditorControl.FormatType.Text, true);
 
 			// The entry must exist before ListItems is set through the indexer.
-			this.Properties.Add("TextFormat", BusinessProperty.BusinessPropertyDataTypeEnum.Number, true, PropertyInfo.ContentType.NA, 0);
+			this.Properties.Add("TextFormat", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
 			// This restricts the choices to SyntaxTextEditorControl.FormatType values.
 			this.Properties["TextFormat"].ListItems = objListItems;
 
 			// add properties
-			this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
-            this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.String, true, PropertyInfo.ContentType.NA, 0);
-            this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.Number, true, PropertyInfo.ContentType.NA, 0);
+			this.Properties.Add("PropertyName", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("CaptionKey", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
+            this.Properties.Add("CaptionWidth", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
         }
 
 		#endregion
