@@ -133,7 +133,7 @@ namespace Nortavex.Controls.Explorer
 
         public string GetWhereSql()
         {
-            return activeTreeGrid?.SQLWhere;
+            return (activeTreeGrid as OblaTec.BW2Browser.Infos.IUpdatableGridInfo)?.SqlWhere;
         }
 
         public void SetWhereSql(string sql)

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using DevExpress.Data.Filtering;
-using DevExpress.Xpo;
 using OblaTec.BW2Browser;
 
 namespace Nortavex.Controls.ListOfItems
@@ -69,8 +68,6 @@ namespace Nortavex.Controls.ListOfItems
 
     public object Evaluate(params object[] operands)
     {
-      var session = XpoDefault.Session;
-
       var result = evaluateFunc(operands);
       return result;
     }

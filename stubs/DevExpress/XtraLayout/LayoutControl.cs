@@ -112,6 +112,11 @@ namespace DevExpress.XtraLayout
             return (baseItem?.Parent ?? Root).AddItem(text, control, baseItem);
         }
 
+        public BaseLayoutItem AddItem(BaseLayoutItem newItem, BaseLayoutItem baseItem, InsertType insertType)
+        {
+            return (baseItem?.Parent ?? Root).AddItem(newItem, baseItem, insertType);
+        }
+
         public LayoutControlItem AddItem(LayoutControlItem newItem, BaseLayoutItem baseItem)
         {
             return AddItem(newItem, baseItem, InsertType.Bottom);

@@ -199,6 +199,13 @@ namespace DevExpress.XtraLayout
             return AddItem(newItem, baseItem, InsertType.Bottom);
         }
 
+        /// <summary>Adds an existing item of any kind next to <paramref name="baseItem"/>.</summary>
+        public BaseLayoutItem AddItem(BaseLayoutItem newItem, BaseLayoutItem baseItem, InsertType insertType)
+        {
+            Insert(newItem, baseItem, insertType);
+            return newItem;
+        }
+
         public LayoutControlItem AddItem(LayoutControlItem newItem)
         {
             Insert(newItem, null, InsertType.Bottom);

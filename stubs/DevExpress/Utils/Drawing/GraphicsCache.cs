@@ -47,6 +47,11 @@ namespace DevExpress.Utils.Drawing
             Graphics.DrawString(text, font, brush, bounds, format);
         }
 
+        public void DrawImage(Image image, Point location)
+        {
+            Graphics.DrawImage(image, location);
+        }
+
         public void DrawImage(Image image, Rectangle bounds)
         {
             Graphics.DrawImage(image, bounds);

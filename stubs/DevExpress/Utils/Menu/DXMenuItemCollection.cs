@@ -6,5 +6,13 @@ namespace DevExpress.Utils.Menu
 {
     public class DXMenuItemCollection : Collection<DXMenuItem>
     {
+        /// <summary>Brackets a batch of changes (the stand-in menus are built when shown).</summary>
+        public void BeginUpdate()
+        {
+        }
+
+        public void EndUpdate()
+        {
+        }
     }
 }

@@ -31,7 +31,7 @@ namespace DevExpress.XtraEditors.Repository
 
         public int DropDownRows { get; set; } = 7;
 
-        public DevExpress.Utils.DefaultBoolean ImmediatePopup { get; set; }
+        public bool ImmediatePopup { get; set; }
 
         /// <summary>Sizes the drop-down columns to their contents (the stand-in's list sizes itself).</summary>
         public void BestFit()

@@ -17,6 +17,13 @@ namespace DevExpress.XtraEditors.Repository
 
         public bool ShowMenu { get; set; } = true;
 
+        /// <summary>The zoom in percent when SizeMode is Clip (100: actual size).</summary>
+        public double ZoomPercent { get; set; } = 100;
+
+        public bool ShowScrollBars { get; set; }
+
+        public bool AllowScrollViaMouseDrag { get; set; }
+
         public override string GetDisplayText(FormatInfo format, object editValue) => string.Empty;
     }
 }
