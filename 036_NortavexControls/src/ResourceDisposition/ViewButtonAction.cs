@@ -11,7 +11,7 @@ namespace Nortavex.Controls.ResourceDisposition
     /// <summary>
     /// Ribbon button that runs its Action through the business item when clicked.
     /// </summary>
-    class ViewButtonAction : BarButtonItem, IViewButtonAction
+    class ViewButtonAction : BarButtonItem, IViewButtonAction, IResourceDispositionAction
     {
         public void Init(RibbonControl ribbon, BusinessItem businessItem)
         {

@@ -11,7 +11,7 @@ namespace Nortavex.Controls.ResourceDisposition
     /// <summary>
     /// Ribbon date picker that runs its Action each time the picked date changes.
     /// </summary>
-    class ViewDateEditActoin : BarEditItem, IViewDateEditAction
+    class ViewDateEditActoin : BarEditItem, IViewDateEditAction, IResourceDispositionAction
     {
         public void Init(RibbonControl ribbon, BusinessItem businessItem)
         {

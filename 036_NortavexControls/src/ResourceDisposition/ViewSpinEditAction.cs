@@ -11,7 +11,7 @@ namespace Nortavex.Controls.ResourceDisposition
     /// <summary>
     /// Ribbon whole-number box that runs its Action on every value change.
     /// </summary>
-    class ViewSpinEditAction : BarEditItem, IViewSpinEditAction
+    class ViewSpinEditAction : BarEditItem, IViewSpinEditAction, IResourceDispositionAction
     {
         public new BarItem Item { get { return this; } }
 

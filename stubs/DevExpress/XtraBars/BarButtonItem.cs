@@ -28,6 +28,9 @@ namespace DevExpress.XtraBars
 
         public BarButtonStyle ButtonStyle { get; set; }
 
+        /// <summary>Check buttons of one group index other than 0 release one another.</summary>
+        public int GroupIndex { get; set; }
+
         public bool DropDownEnabled { get; set; } = true;
 
         public bool ActAsDropDown { get; set; }
@@ -49,6 +52,17 @@ namespace DevExpress.XtraBars
                 }
 
                 down = value;
+                if (value && GroupIndex != 0 && Owner != null)
+                {
+                    foreach (var other in Owner)
+                    {
+                        if (other != this && other is BarButtonItem button && !(other is BarCheckItem) && button.GroupIndex == GroupIndex)
+                        {
+                            button.Down = false;
+                        }
+                    }
+                }
+
                 UpdateLinks();
                 DownChanged?.Invoke(this, new ItemClickEventArgs(this));
             }
@@ -58,7 +72,7 @@ namespace DevExpress.XtraBars
         {
             if (ButtonStyle == BarButtonStyle.Check || ButtonStyle == BarButtonStyle.CheckDropDown)
             {
-                Down = !Down;
+                Down = GroupIndex != 0 || !Down;
             }
         }
     }

@@ -42,6 +42,9 @@ namespace DevExpress.XtraBars
 
         public BarManager Manager { get; set; }
 
+        /// <summary>The items collection (of a bar manager or ribbon) that holds the item.</summary>
+        internal System.Collections.Generic.IEnumerable<BarItem> Owner { get; set; }
+
         /// <summary>Bindings of the item's properties (EditValue...) to data.</summary>
         public System.Windows.Forms.ControlBindingsCollection DataBindings => dataBindings ?? (dataBindings = new System.Windows.Forms.ControlBindingsCollection(this));
 

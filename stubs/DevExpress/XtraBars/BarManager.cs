@@ -219,6 +219,7 @@ namespace DevExpress.XtraBars
         {
             base.InsertItem(index, item);
             item.Manager = manager;
+            item.Owner = this;
             item.ItemClick += OnItemClick;
         }
 

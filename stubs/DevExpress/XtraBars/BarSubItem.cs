@@ -37,8 +37,6 @@ namespace DevExpress.XtraBars
 
         public event ItemClickEventHandler CheckedChanged;
 
-        public int GroupIndex { get; set; }
-
         public bool Checked
         {
             get => isChecked;
@@ -50,9 +48,9 @@ namespace DevExpress.XtraBars
                 }
 
                 isChecked = value;
-                if (value && GroupIndex != 0 && Manager != null)
+                if (value && GroupIndex != 0 && (Owner ?? Manager?.Items) != null)
                 {
-                    foreach (var other in Manager.Items)
+                    foreach (var other in Owner ?? Manager.Items)
                     {
                         if (other != this && other is BarCheckItem check && check.GroupIndex == GroupIndex)
                         {

@@ -81,6 +81,9 @@ namespace DevExpress.XtraScheduler
 
         public event AppointmentOperationEventHandler AllowAppointmentDelete;
 
+        /// <summary>Asked when a dragged appointment would move to another resource.</summary>
+        public event AppointmentOperationEventHandler AllowAppointmentDragBetweenResources;
+
         public event AppointmentDragEventHandler AppointmentDrag;
 
         public event AppointmentDragEventHandler AppointmentDrop;
@@ -385,6 +388,16 @@ namespace DevExpress.XtraScheduler
                 edited.Start = cell.Interval.Start;
                 edited.End = edited.Start + duration;
                 edited.ResourceId = cell.Resource?.Id ?? source.ResourceId;
+                if (!Equals(edited.ResourceId, source.ResourceId))
+                {
+                    var between = new AppointmentOperationEventArgs(source) { Allow = OptionsCustomization.AllowAppointmentDragBetweenResources != UsedAppointmentType.None };
+                    AllowAppointmentDragBetweenResources?.Invoke(this, between);
+                    if (!between.Allow)
+                    {
+                        edited.ResourceId = source.ResourceId;
+                    }
+                }
+
                 AppointmentDrag?.Invoke(this, new AppointmentDragEventArgs(source, edited, cell.Resource));
             }
 
@@ -450,6 +463,11 @@ namespace DevExpress.XtraScheduler
             foreach (var header in layout.Headers)
             {
                 Draw(CustomDrawDayHeader, cache, header, () => DrawHeader(e.Graphics, header));
+            }
+
+            foreach (var header in layout.ResourceHeaders)
+            {
+                DrawHeader(e.Graphics, header);
             }
 
             foreach (var cell in layout.ViewInfo.Cells)

@@ -452,6 +452,7 @@ namespace DevExpress.XtraScheduler
         AllDayArea,
         AppointmentContent,
         DayHeader,
+        ResourceCell,
     }
 
     public enum SchedulerViewType

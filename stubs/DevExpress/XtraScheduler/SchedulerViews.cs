@@ -69,6 +69,9 @@ namespace DevExpress.XtraScheduler
         public DateTime Start => Count == 0 ? DateTime.MinValue : this.Min(i => i.Start);
 
         public DateTime End => Count == 0 ? DateTime.MinValue : this.Max(i => i.End);
+
+        /// <summary>The interval from Start to End.</summary>
+        public TimeInterval Interval => new TimeInterval(Start, End);
     }
 
     public abstract class SchedulerViewBase
@@ -129,6 +132,9 @@ namespace DevExpress.XtraScheduler
         }
 
         public List<SchedulerHeader> Headers { get; } = new List<SchedulerHeader>();
+
+        /// <summary>The captions of the resource rows.</summary>
+        public List<SchedulerHeader> ResourceHeaders { get; } = new List<SchedulerHeader>();
 
         public SchedulerViewInfoBase ViewInfo { get; }
 
@@ -389,14 +395,22 @@ namespace DevExpress.XtraScheduler
 
         internal override bool IsHorizontal => true;
 
-        internal override TimeSpan Step => TimeSpan.FromDays(Math.Max(1, (Finest.Next(Control.Start) - Control.Start).TotalDays));
+        internal override TimeSpan Step => Finest.Next(Control.Start) - Finest.Floor(Control.Start);
 
         private TimeScale Finest => Scales.LastOrDefault(s => s.Enabled) ?? new TimeScaleDay();
 
         /// <summary>The cell (its resource and interval) under a point of the control.</summary>
+        /// <summary>The appointment (unless layoutOnly) or cell under a point of the control.</summary>
         public SchedulerHitInfo CalcHitInfo(Point point, bool layoutOnly)
         {
-            return new SchedulerHitInfo(ViewInfo.Cells.FirstOrDefault(c => c.Bounds.Contains(point)));
+            var appointment = layoutOnly ? null : ViewInfo.AppointmentViewInfos.LastOrDefault(a => a.Bounds.Contains(point));
+            if (appointment != null)
+            {
+                return new SchedulerHitInfo(appointment, SchedulerHitTest.AppointmentContent);
+            }
+
+            var cell = ViewInfo.Cells.FirstOrDefault(c => c.Bounds.Contains(point));
+            return new SchedulerHitInfo(cell, cell?.HitTestType ?? SchedulerHitTest.None);
         }
 
         internal override DateTime AlignStart(DateTime date)
@@ -439,7 +453,7 @@ namespace DevExpress.XtraScheduler
                 var x = left;
                 foreach (var column in columns)
                 {
-                    layout.Headers.Add(new SchedulerHeader { Bounds = new Rectangle(x, bounds.Top + s * headerHeight, width, headerHeight), Interval = column, Caption = scales[s].FormatCaption(column.Start) });
+                    layout.Headers.Add(new SchedulerNoWrappedHeader { Bounds = new Rectangle(x, bounds.Top + s * headerHeight, width, headerHeight), Interval = column, Caption = scales[s].FormatCaption(column.Start) });
                     x += width;
                 }
             }
@@ -449,12 +463,12 @@ namespace DevExpress.XtraScheduler
                 var y = top + r * rowHeight;
                 if (ShowResourceHeaders && resources[r] != null)
                 {
-                    layout.Headers.Add(new SchedulerHeader { Bounds = new Rectangle(bounds.Left, y, ResourceWidth, rowHeight), Caption = resources[r].Caption, Resource = resources[r] });
+                    layout.ResourceHeaders.Add(new SchedulerHeader { Bounds = new Rectangle(bounds.Left, y, ResourceWidth, rowHeight), Caption = resources[r].Caption, Resource = resources[r] });
                 }
 
                 for (var c = 0; c < columns.Count; c++)
                 {
-                    info.Cells.Add(new TimeCell { Bounds = new Rectangle(left + c * width, y, width, rowHeight), Interval = columns[c], Resource = resources[r] });
+                    info.Cells.Add(new TimeCell { Bounds = new Rectangle(left + c * width, y, width, rowHeight), Interval = columns[c], Resource = resources[r], HitTestType = resources[r] == null ? SchedulerHitTest.Cell : SchedulerHitTest.ResourceCell });
                 }
             }
 
@@ -473,7 +487,7 @@ namespace DevExpress.XtraScheduler
             var last = cells.Last(c => c.Bounds.Y == first.Bounds.Y);
             var x1 = first.Bounds.Left + (int)(first.Bounds.Width * Fraction(first.Interval, appointment.Start));
             var x2 = last.Bounds.Left + (int)(last.Bounds.Width * Fraction(last.Interval, appointment.End));
-            return new HorizontalAppointmentViewInfo(appointment) { Bounds = new Rectangle(x1, first.Bounds.Top + 3, Math.Max(6, x2 - x1), Math.Max(6, first.Bounds.Height - 6)) };
+            return new HorizontalAppointmentViewInfo(appointment) { Bounds = new Rectangle(x1, first.Bounds.Top + 3, Math.Max(6, x2 - x1), Math.Max(6, first.Bounds.Height - 6)), Resource = first.Resource };
         }
 
         private static double Fraction(TimeInterval interval, DateTime time)
@@ -560,6 +574,24 @@ namespace DevExpress.XtraScheduler
         public override string FormatCaption(DateTime date) => date.ToString("ddd d");
     }
 
+    public class TimeScaleHour : TimeScale
+    {
+        public override DateTime Floor(DateTime date) => date.Date.AddHours(date.Hour);
+
+        public override DateTime Next(DateTime date) => Floor(date).AddHours(1);
+
+        public override string FormatCaption(DateTime date) => date.ToString("HH:mm");
+    }
+
+    public class TimeScale15Minutes : TimeScale
+    {
+        public override DateTime Floor(DateTime date) => date.Date.AddMinutes(date.TimeOfDay.TotalMinutes - date.TimeOfDay.TotalMinutes % 15);
+
+        public override DateTime Next(DateTime date) => Floor(date).AddMinutes(15);
+
+        public override string FormatCaption(DateTime date) => date.ToString("HH:mm");
+    }
+
     public class TimeScaleWeek : TimeScale
     {
         public override DateTime Floor(DateTime date) => date.Date.AddDays(-(((int)date.DayOfWeek + 6) % 7));
@@ -598,13 +630,16 @@ namespace DevExpress.XtraScheduler
 
     public class SchedulerHitInfo
     {
-        internal SchedulerHitInfo(SchedulerViewCellBase viewInfo)
+        internal SchedulerHitInfo(SchedulerObjectInfo viewInfo, SchedulerHitTest hitTest)
         {
             ViewInfo = viewInfo;
+            HitTest = hitTest;
         }
 
-        /// <summary>The cell hit (null when the point is on no cell).</summary>
-        public SchedulerViewCellBase ViewInfo { get; }
+        /// <summary>The cell or appointment hit (null when the point is on neither).</summary>
+        public SchedulerObjectInfo ViewInfo { get; }
+
+        public SchedulerHitTest HitTest { get; }
     }
 
     public class DayViewAppearance

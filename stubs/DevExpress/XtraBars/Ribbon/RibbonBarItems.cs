@@ -27,6 +27,7 @@ namespace DevExpress.XtraBars.Ribbon
         protected override void InsertItem(int index, BarItem item)
         {
             base.InsertItem(index, item);
+            item.Owner = this;
             if (ribbon != null)
             {
                 item.ItemClick += OnItemClick;

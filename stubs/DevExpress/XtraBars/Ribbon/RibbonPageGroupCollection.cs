@@ -17,6 +17,23 @@ namespace DevExpress.XtraBars.Ribbon
             this.changed = changed;
         }
 
+        /// <summary>The group with that caption, or null.</summary>
+        public RibbonPageGroup this[string text]
+        {
+            get
+            {
+                foreach (var group in this)
+                {
+                    if (group.Text == text)
+                    {
+                        return group;
+                    }
+                }
+
+                return null;
+            }
+        }
+
         public void AddRange(RibbonPageGroup[] groups)
         {
             foreach (var group in groups)

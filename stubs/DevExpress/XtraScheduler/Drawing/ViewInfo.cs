@@ -46,6 +46,47 @@ namespace DevExpress.XtraScheduler.Drawing
     public class SchedulerHeader : SchedulerObjectInfo
     {
         public string Caption { get; set; }
+
+        public AppearanceObject CaptionAppearance => Appearance;
+
+        /// <summary>Where the caption is written.</summary>
+        public Rectangle TextBounds => Rectangle.Inflate(Bounds, -2, -2);
+
+        /// <summary>Draws in the header.</summary>
+        public SchedulerPaintHelper Paint { get; } = new SchedulerPaintHelper();
+    }
+
+    /// <summary>Fills, frames and writes in scheduler elements.</summary>
+    public class SchedulerPaintHelper
+    {
+        public void FillRectangle(Graphics graphics, Color color, Rectangle bounds)
+        {
+            using (var brush = new SolidBrush(color))
+            {
+                graphics.FillRectangle(brush, bounds);
+            }
+        }
+
+        public void DrawRectangle(Graphics graphics, Brush brush, Rectangle bounds)
+        {
+            using (var pen = new Pen(brush))
+            {
+                graphics.DrawRectangle(pen, bounds);
+            }
+        }
+
+        public void DrawString(GraphicsCache cache, string text, Font font, Color color, Rectangle bounds, StringFormat format)
+        {
+            using (var brush = new SolidBrush(color))
+            {
+                cache.Graphics.DrawString(text, font ?? SystemFonts.DefaultFont, brush, bounds, format);
+            }
+        }
+    }
+
+    /// <summary>A one-line header of a timeline's time scale.</summary>
+    public class SchedulerNoWrappedHeader : SchedulerHeader
+    {
     }
 
     /// <summary>The layout of the active view: its cell containers, rows and cells.</summary>
