@@ -170,9 +170,12 @@ namespace DevExpress.XtraNavBar
             }
 
             var link = (NavBarItemLink)links.Items[e.Index];
-            var args = new NavLinkInfoArgs(link, e.Graphics, e.Bounds);
+            var args = new NavLinkInfoArgs(link, e.Graphics, e.Bounds)
+            {
+                State = (e.State & DrawItemState.Selected) != 0 ? ObjectState.Pressed : ObjectState.Normal,
+            };
             CustomDrawLink?.Invoke(this, new CustomDrawNavBarElementEventArgs(args));
-            var selected = (e.State & DrawItemState.Selected) != 0;
+            var selected = args.State == ObjectState.Selected || args.State == ObjectState.Pressed;
             e.Graphics.FillRectangle(selected ? SystemBrushes.Highlight : SystemBrushes.Window, e.Bounds);
             var x = e.Bounds.X + 4;
             var image = link.Item.ImageOptions.SmallImage;

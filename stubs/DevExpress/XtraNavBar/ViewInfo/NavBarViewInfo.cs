@@ -16,10 +16,6 @@ namespace DevExpress.XtraNavBar.ViewInfo
         }
 
         public NavBarItemLink Link { get; }
-
-        public Graphics Graphics { get; }
-
-        public Rectangle Bounds { get; }
     }
 
     public class NavBarViewInfo
