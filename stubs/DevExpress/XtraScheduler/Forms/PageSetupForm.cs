@@ -69,8 +69,8 @@ namespace DevExpress.XtraScheduler.Forms
     public class PageSetupFormatTabControl : UserControl
     {
         private readonly ComboBox styles = new ComboBox { DropDownStyle = ComboBoxStyle.DropDownList, Location = new Point(90, 8), Width = 200 };
-        private readonly DateTimePicker edtStart = new DateTimePicker { Name = "edtStart", Location = new Point(90, 40), Format = DateTimePickerFormat.Short };
-        private readonly DateTimePicker edtEnd = new DateTimePicker { Name = "edtEnd", Location = new Point(90, 72), Format = DateTimePickerFormat.Short };
+        private readonly DateEdit edtStart = new DateEdit { Name = "edtStart", Location = new Point(90, 40) };
+        private readonly DateEdit edtEnd = new DateEdit { Name = "edtEnd", Location = new Point(90, 72) };
 #pragma warning disable IDE0044
         // Found by callers by name through reflection.
         private Button btnDefineNewStyles = new Button { Text = "Define Styles...", Location = new Point(90, 104), AutoSize = true, Enabled = false };
@@ -84,8 +84,8 @@ namespace DevExpress.XtraScheduler.Forms
             Controls.AddRange(new Control[] { styles, edtStart, edtEnd, btnDefineNewStyles });
             styles.DisplayMember = nameof(SchedulerPrintStyle.DisplayName);
             styles.DataSource = control.PrintStyles.ToList();
-            edtStart.Value = control.SelectedInterval.Start.Date;
-            edtEnd.Value = control.SelectedInterval.Start.Date;
+            edtStart.DateTime = control.SelectedInterval.Start.Date;
+            edtEnd.DateTime = control.SelectedInterval.Start.Date;
             styles.SelectedIndexChanged += (s, e) => StyleChanged?.Invoke(this, EventArgs.Empty);
         }
 
@@ -97,8 +97,8 @@ namespace DevExpress.XtraScheduler.Forms
             var style = styles.SelectedItem as SchedulerPrintStyle;
             if (style != null)
             {
-                style.Start = edtStart.Value.Date;
-                style.End = edtEnd.Value.Date < edtStart.Value.Date ? edtStart.Value.Date : edtEnd.Value.Date;
+                style.Start = edtStart.DateTime.Date;
+                style.End = edtEnd.DateTime.Date < edtStart.DateTime.Date ? edtStart.DateTime.Date : edtEnd.DateTime.Date;
             }
 
             return style;
