@@ -214,8 +214,15 @@ namespace DevExpress.XtraScheduler
 
         public void GoToDate(DateTime date)
         {
-            Start = date;
-            SelectedInterval = new TimeInterval(date.Date, TimeSpan.FromDays(1));
+            SelectInterval(new TimeInterval(date.Date, TimeSpan.FromDays(1)));
+        }
+
+        /// <summary>Shows the interval's first day and selects the interval.</summary>
+        internal void SelectInterval(TimeInterval interval)
+        {
+            Start = interval.Start;
+            SelectedInterval = interval;
+            SelectionChanged?.Invoke(this, EventArgs.Empty);
         }
 
         /// <summary>The appointments in the visible interval, ordered by start.</summary>

@@ -48,7 +48,7 @@ namespace DevExpress.XtraScheduler.Native
 
             var days = CreateSelectedDaysCollection();
             SchedulerControl.ActiveViewType = CalculateNewViewType(days);
-            SchedulerControl.GoToDate(days.Start);
+            SchedulerControl.SelectInterval(new TimeInterval(days.Start, days.End));
         }
 
         protected virtual DayIntervalCollection CreateSelectedDaysCollection()
