@@ -272,12 +272,12 @@ namespace Nortavex.Controls.Calendar
         protected override void OnResize(ref Point position, ref Size size)
         {
             var top = 0;
-            foreach (var bar in new Control[] { toolBar, FilterToolBar })
+            foreach (var bar in new ToolBar[] { toolBar, FilterToolBar })
             {
                 if (bar != null && bar.Visible)
                 {
                     bar.Position = new Point(0, top);
-                    bar.Size = new Size(size.Width, ((ToolBar)bar).CalculateHeight(size.Width));
+                    bar.Size = new Size(size.Width, bar.CalculateHeight(size.Width));
                     top += bar.Size.Height;
                 }
             }
