@@ -2,7 +2,7 @@
 // WinForms control that lays out and draws its storage's appointments in the active view: day
 // and work week (a column a day: all-day row, then time cells of the view's time scale from its
 // first row time), month (a cell a day, six weeks) and timeline/Gantt (a row a resource, a column
-// a day). Each cell, header and appointment goes through the custom draw events first (and
+// a step of the finest time scale; the Gantt view joins dependent appointments by arrows). Each cell, header and appointment goes through the custom draw events first (and
 // AppointmentViewInfoCustomizing and InitAppointmentImages for appointments). A click selects
 // the appointment (or the cell's interval) under the mouse; dragging an appointment moves it,
 // dragging its bottom or right edge resizes it (AppointmentDrag/AppointmentDrop,
@@ -519,7 +519,34 @@ namespace DevExpress.XtraScheduler
                 Draw(CustomDrawAppointment, cache, view, () => DrawAppointmentItems(e.Graphics, view));
             }
 
+            if (ActiveView is GanttView && storage != null)
+            {
+                DrawDependencies(e.Graphics, layout.ViewInfo);
+            }
+
             ActiveView.ViewInfo = layout.ViewInfo;
+        }
+
+        /// <summary>Draws an arrow from each shown parent appointment's end to its dependent's start.</summary>
+        private void DrawDependencies(Graphics g, SchedulerViewInfoBase info)
+        {
+            using (var pen = new Pen(ForeColor) { CustomEndCap = new System.Drawing.Drawing2D.AdjustableArrowCap(3, 3) })
+            {
+                foreach (var dependency in storage.AppointmentDependencies.Items)
+                {
+                    var parent = info.AppointmentViewInfos.FirstOrDefault(a => Equals(a.Appointment.Id, dependency.ParentId));
+                    var dependent = info.AppointmentViewInfos.FirstOrDefault(a => Equals(a.Appointment.Id, dependency.DependentId));
+                    if (parent == null || dependent == null)
+                    {
+                        continue;
+                    }
+
+                    var from = new Point(parent.Bounds.Right, parent.Bounds.Top + parent.Bounds.Height / 2);
+                    var to = new Point(dependent.Bounds.Left, dependent.Bounds.Top + dependent.Bounds.Height / 2);
+                    var corner = new Point(Math.Max(from.X + 6, to.X - 6), from.Y);
+                    g.DrawLines(pen, new[] { from, corner, new Point(corner.X, to.Y), to });
+                }
+            }
         }
 
         protected override void OnSizeChanged(EventArgs e)
