@@ -338,9 +338,10 @@ namespace DevExpress.XtraScheduler
                 var menuId = hit != null ? SchedulerMenuItemId.AppointmentMenu
                     : e.X < RulerWidth && (activeViewType == SchedulerViewType.Day || activeViewType == SchedulerViewType.WorkWeek) ? SchedulerMenuItemId.RulerMenu
                     : SchedulerMenuItemId.DefaultMenu;
-                var menu = new SchedulerPopupMenu(menuId);
+                var menu = CreateMenu(menuId, hit?.Appointment);
                 state.IsPopupMenuOpened = true;
                 PopupMenuShowing?.Invoke(this, new PopupMenuShowingEventArgs(menu));
+                menu.RaiseUpdate();
                 if (menu.Items.Count > 0)
                 {
                     var strip = menu.ToContextMenuStrip();
@@ -567,6 +568,48 @@ namespace DevExpress.XtraScheduler
             result.Bounds = view.Bounds;
             result.Interval = view.Interval;
             return result;
+        }
+
+        /// <summary>The scheduler's own menu: delete for an appointment; go to today and, in a
+        /// timeline, the next time scale for the cells.</summary>
+        private SchedulerPopupMenu CreateMenu(SchedulerMenuItemId menuId, Appointment appointment)
+        {
+            var menu = new SchedulerPopupMenu(menuId);
+            if (menuId == SchedulerMenuItemId.AppointmentMenu)
+            {
+                if (OptionsCustomization.AllowAppointmentDelete != UsedAppointmentType.None && storage != null)
+                {
+                    menu.Items.Add(new SchedulerMenuItem("Delete", (s, e) =>
+                    {
+                        var allow = new AppointmentOperationEventArgs(appointment);
+                        AllowAppointmentDelete?.Invoke(this, allow);
+                        if (allow.Allow && storage.DeleteAppointment(appointment))
+                        {
+                            SelectedAppointments.Remove(appointment);
+                        }
+                    }) { Id = SchedulerMenuItemId.Delete });
+                }
+
+                return menu;
+            }
+
+            menu.Items.Add(new SchedulerMenuItem("Go to Today", (s, e) => GoToDate(DateTime.Today)) { Id = SchedulerMenuItemId.GoToToday });
+            if (ActiveView is TimelineView timeline && timeline.Scales.Count > 1)
+            {
+                menu.Items.Add(new SchedulerMenuItem("Next Time Scale", (s, e) =>
+                {
+                    var finest = timeline.Scales.Count(x => x.Enabled) - 1;
+                    var next = (finest + 1) % timeline.Scales.Count;
+                    for (var i = 0; i < timeline.Scales.Count; i++)
+                    {
+                        timeline.Scales[i].Enabled = i <= next;
+                    }
+
+                    Invalidate();
+                }) { Id = SchedulerMenuItemId.SwitchTimeScales });
+            }
+
+            return menu;
         }
 
         private bool BeginDrag()
