@@ -25,7 +25,10 @@ namespace DevExpress.Office.Services
 		Stream GetStream(string uri);
 	}
 
-	/// <summary>Asks the registered providers, the last registered first, then reads local files.</summary>
+	/// <summary>
+	/// Asks the registered providers, the last registered first, then downloads web addresses (with
+	/// the client AsyncDownloadPolicy sets up) and reads local files.
+	/// </summary>
 	public class UriStreamService : IUriStreamService
 	{
 		private readonly List<IUriStreamProvider> providers = new List<IUriStreamProvider>();
@@ -42,14 +45,33 @@ namespace DevExpress.Office.Services
 				if (stream != null)
 					return stream;
 			}
+			if (System.Uri.TryCreate(uri, System.UriKind.Absolute, out var address) && (address.Scheme == System.Uri.UriSchemeHttp || address.Scheme == System.Uri.UriSchemeHttps))
+				return Download(address);
 			string path = uri;
-			if (uri.StartsWith("file:", System.StringComparison.OrdinalIgnoreCase) && System.Uri.TryCreate(uri, System.UriKind.Absolute, out var fileUri))
-				path = fileUri.LocalPath;
+			if (uri.StartsWith("file:", System.StringComparison.OrdinalIgnoreCase) && address != null)
+				path = address.LocalPath;
 			try
 			{
 				return File.Exists(path) ? File.OpenRead(path) : null;
 			}
 			catch (System.ArgumentException)
+			{
+				return null;
+			}
+		}
+
+		private static Stream Download(System.Uri address)
+		{
+			try
+			{
+				using (var client = Portable.AsyncDownloadPolicy.CreateHttpClient())
+					return new MemoryStream(client.GetByteArrayAsync(address).GetAwaiter().GetResult());
+			}
+			catch (System.Net.Http.HttpRequestException)
+			{
+				return null;
+			}
+			catch (System.Threading.Tasks.TaskCanceledException)
 			{
 				return null;
 			}
