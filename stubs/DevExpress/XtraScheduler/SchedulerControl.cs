@@ -2,7 +2,7 @@
 // WinForms control that lays out and draws its storage's appointments in the active view: day
 // and work week (a column a day: all-day row, then time cells of the view's time scale from its
 // first row time), month (a cell a day, six weeks) and timeline/Gantt (a row a resource, a column
-// a day). Each cell, header and appointment goes through the custom draw events first (and
+// a step of the finest time scale; the Gantt view joins dependent appointments by arrows). Each cell, header and appointment goes through the custom draw events first (and
 // AppointmentViewInfoCustomizing and InitAppointmentImages for appointments). A click selects
 // the appointment (or the cell's interval) under the mouse; dragging an appointment moves it,
 // dragging its bottom or right edge resizes it (AppointmentDrag/AppointmentDrop,
@@ -80,6 +80,9 @@ namespace DevExpress.XtraScheduler
         public event AppointmentOperationEventHandler AllowAppointmentResize;
 
         public event AppointmentOperationEventHandler AllowAppointmentDelete;
+
+        /// <summary>Asked when a dragged appointment would move to another resource.</summary>
+        public event AppointmentOperationEventHandler AllowAppointmentDragBetweenResources;
 
         public event AppointmentDragEventHandler AppointmentDrag;
 
@@ -211,8 +214,15 @@ namespace DevExpress.XtraScheduler
 
         public void GoToDate(DateTime date)
         {
-            Start = date;
-            SelectedInterval = new TimeInterval(date.Date, TimeSpan.FromDays(1));
+            SelectInterval(new TimeInterval(date.Date, TimeSpan.FromDays(1)));
+        }
+
+        /// <summary>Shows the interval's first day and selects the interval.</summary>
+        internal void SelectInterval(TimeInterval interval)
+        {
+            Start = interval.Start;
+            SelectedInterval = interval;
+            SelectionChanged?.Invoke(this, EventArgs.Empty);
         }
 
         /// <summary>The appointments in the visible interval, ordered by start.</summary>
@@ -328,9 +338,10 @@ namespace DevExpress.XtraScheduler
                 var menuId = hit != null ? SchedulerMenuItemId.AppointmentMenu
                     : e.X < RulerWidth && (activeViewType == SchedulerViewType.Day || activeViewType == SchedulerViewType.WorkWeek) ? SchedulerMenuItemId.RulerMenu
                     : SchedulerMenuItemId.DefaultMenu;
-                var menu = new SchedulerPopupMenu(menuId);
+                var menu = CreateMenu(menuId, hit?.Appointment);
                 state.IsPopupMenuOpened = true;
                 PopupMenuShowing?.Invoke(this, new PopupMenuShowingEventArgs(menu));
+                menu.RaiseUpdate();
                 if (menu.Items.Count > 0)
                 {
                     var strip = menu.ToContextMenuStrip();
@@ -385,6 +396,16 @@ namespace DevExpress.XtraScheduler
                 edited.Start = cell.Interval.Start;
                 edited.End = edited.Start + duration;
                 edited.ResourceId = cell.Resource?.Id ?? source.ResourceId;
+                if (!Equals(edited.ResourceId, source.ResourceId))
+                {
+                    var between = new AppointmentOperationEventArgs(source) { Allow = OptionsCustomization.AllowAppointmentDragBetweenResources != UsedAppointmentType.None };
+                    AllowAppointmentDragBetweenResources?.Invoke(this, between);
+                    if (!between.Allow)
+                    {
+                        edited.ResourceId = source.ResourceId;
+                    }
+                }
+
                 AppointmentDrag?.Invoke(this, new AppointmentDragEventArgs(source, edited, cell.Resource));
             }
 
@@ -452,6 +473,11 @@ namespace DevExpress.XtraScheduler
                 Draw(CustomDrawDayHeader, cache, header, () => DrawHeader(e.Graphics, header));
             }
 
+            foreach (var header in layout.ResourceHeaders)
+            {
+                DrawHeader(e.Graphics, header);
+            }
+
             foreach (var cell in layout.ViewInfo.Cells)
             {
                 cell.Selected = SelectedAppointments.Count == 0 && SelectedInterval != null && SelectedInterval.Contains(cell.Interval) && Equals(cell.Resource, SelectedResource);
@@ -494,7 +520,34 @@ namespace DevExpress.XtraScheduler
                 Draw(CustomDrawAppointment, cache, view, () => DrawAppointmentItems(e.Graphics, view));
             }
 
+            if (ActiveView is GanttView && storage != null)
+            {
+                DrawDependencies(e.Graphics, layout.ViewInfo);
+            }
+
             ActiveView.ViewInfo = layout.ViewInfo;
+        }
+
+        /// <summary>Draws an arrow from each shown parent appointment's end to its dependent's start.</summary>
+        private void DrawDependencies(Graphics g, SchedulerViewInfoBase info)
+        {
+            using (var pen = new Pen(ForeColor) { CustomEndCap = new System.Drawing.Drawing2D.AdjustableArrowCap(3, 3) })
+            {
+                foreach (var dependency in storage.AppointmentDependencies.Items)
+                {
+                    var parent = info.AppointmentViewInfos.FirstOrDefault(a => Equals(a.Appointment.Id, dependency.ParentId));
+                    var dependent = info.AppointmentViewInfos.FirstOrDefault(a => Equals(a.Appointment.Id, dependency.DependentId));
+                    if (parent == null || dependent == null)
+                    {
+                        continue;
+                    }
+
+                    var from = new Point(parent.Bounds.Right, parent.Bounds.Top + parent.Bounds.Height / 2);
+                    var to = new Point(dependent.Bounds.Left, dependent.Bounds.Top + dependent.Bounds.Height / 2);
+                    var corner = new Point(Math.Max(from.X + 6, to.X - 6), from.Y);
+                    g.DrawLines(pen, new[] { from, corner, new Point(corner.X, to.Y), to });
+                }
+            }
         }
 
         protected override void OnSizeChanged(EventArgs e)
@@ -515,6 +568,48 @@ namespace DevExpress.XtraScheduler
             result.Bounds = view.Bounds;
             result.Interval = view.Interval;
             return result;
+        }
+
+        /// <summary>The scheduler's own menu: delete for an appointment; go to today and, in a
+        /// timeline, the next time scale for the cells.</summary>
+        private SchedulerPopupMenu CreateMenu(SchedulerMenuItemId menuId, Appointment appointment)
+        {
+            var menu = new SchedulerPopupMenu(menuId);
+            if (menuId == SchedulerMenuItemId.AppointmentMenu)
+            {
+                if (OptionsCustomization.AllowAppointmentDelete != UsedAppointmentType.None && storage != null)
+                {
+                    menu.Items.Add(new SchedulerMenuItem("Delete", (s, e) =>
+                    {
+                        var allow = new AppointmentOperationEventArgs(appointment);
+                        AllowAppointmentDelete?.Invoke(this, allow);
+                        if (allow.Allow && storage.DeleteAppointment(appointment))
+                        {
+                            SelectedAppointments.Remove(appointment);
+                        }
+                    }) { Id = SchedulerMenuItemId.Delete });
+                }
+
+                return menu;
+            }
+
+            menu.Items.Add(new SchedulerMenuItem("Go to Today", (s, e) => GoToDate(DateTime.Today)) { Id = SchedulerMenuItemId.GoToToday });
+            if (ActiveView is TimelineView timeline && timeline.Scales.Count > 1)
+            {
+                menu.Items.Add(new SchedulerMenuItem("Next Time Scale", (s, e) =>
+                {
+                    var finest = timeline.Scales.Count(x => x.Enabled) - 1;
+                    var next = (finest + 1) % timeline.Scales.Count;
+                    for (var i = 0; i < timeline.Scales.Count; i++)
+                    {
+                        timeline.Scales[i].Enabled = i <= next;
+                    }
+
+                    Invalidate();
+                }) { Id = SchedulerMenuItemId.SwitchTimeScales });
+            }
+
+            return menu;
         }
 
         private bool BeginDrag()
