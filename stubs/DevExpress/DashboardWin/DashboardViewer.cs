@@ -40,7 +40,7 @@ namespace DevExpress.DashboardWin
         /// <summary>Asks again for each data source's data and shows the items.</summary>
         public void ReloadData()
         {
-            foreach (Control old in items.Controls)
+            foreach (var old in items.Controls.Cast<Control>().ToArray())
             {
                 old.Dispose();
             }

@@ -1,6 +1,7 @@
 // Stand-in for DevExpress.XtraBars.Bar (no registry serves DevExpress): a toolbar, main menu or
 // status bar of a bar manager, shown as a WinForms ToolStrip of its links.
 using DevExpress.Utils;
+using System.Linq;
 using System.Windows.Forms;
 
 namespace DevExpress.XtraBars
@@ -100,7 +101,7 @@ namespace DevExpress.XtraBars
                 return;
             }
 
-            foreach (ToolStripItem old in ToolStrip.Items)
+            foreach (var old in ToolStrip.Items.Cast<ToolStripItem>().ToArray())
             {
                 old.Dispose();
             }

@@ -119,7 +119,7 @@ namespace DevExpress.XtraNavBar
                 return;
             }
 
-            foreach (Control old in groupButtons.Controls)
+            foreach (var old in groupButtons.Controls.Cast<Control>().ToArray())
             {
                 old.Dispose();
             }

@@ -110,7 +110,7 @@ namespace DevExpress.XtraBars.Navigation
 
         internal void ShowButtons()
         {
-            foreach (ToolStripItem old in Items)
+            foreach (var old in Items.Cast<ToolStripItem>().ToArray())
             {
                 old.Dispose();
             }

@@ -6,6 +6,7 @@
 // narrows, so the layout calculators of its view info only answer their callers.
 using System;
 using System.ComponentModel;
+using System.Linq;
 using System.Windows.Forms;
 using DevExpress.Utils;
 using DevExpress.XtraBars.Ribbon.ViewInfo;
@@ -262,7 +263,7 @@ namespace DevExpress.XtraBars.Ribbon
 
         private void ShowToolStrip()
         {
-            foreach (ToolStripItem old in toolStrip.Items)
+            foreach (var old in toolStrip.Items.Cast<ToolStripItem>().ToArray())
             {
                 old.Dispose();
             }

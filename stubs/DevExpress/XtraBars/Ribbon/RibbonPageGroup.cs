@@ -3,6 +3,7 @@
 // with its large image above its caption; a click raises the item's ItemClick. The buttons are
 // made again whenever the links change.
 using System.Drawing;
+using System.Linq;
 using System.Windows.Forms;
 using DevExpress.XtraBars.Ribbon.Drawing;
 
@@ -56,7 +57,7 @@ namespace DevExpress.XtraBars.Ribbon
         private void ShowLinks()
         {
             buttons.SuspendLayout();
-            foreach (Control old in buttons.Controls)
+            foreach (var old in buttons.Controls.Cast<Control>().ToArray())
             {
                 old.Dispose();
             }

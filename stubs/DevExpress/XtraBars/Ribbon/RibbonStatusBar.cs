@@ -4,6 +4,7 @@
 // AutoFillWidth takes the width left over; other items are buttons (split buttons with a
 // drop-down style), which the ribbon's CustomDrawItem may draw over.
 using System.Drawing;
+using System.Linq;
 using System.Windows.Forms;
 using DevExpress.XtraEditors.Repository;
 
@@ -44,7 +45,7 @@ namespace DevExpress.XtraBars.Ribbon
 
         private void ShowLinks()
         {
-            foreach (ToolStripItem old in Items)
+            foreach (var old in Items.Cast<ToolStripItem>().ToArray())
             {
                 old.Dispose();
             }
