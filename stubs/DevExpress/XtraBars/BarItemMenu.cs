@@ -23,6 +23,12 @@ namespace DevExpress.XtraBars
             {
                 result = new ToolStripLabel();
             }
+            else if (item is BarEditItem editItem && !(editItem.Edit is RepositoryItemMarqueeProgressBar))
+            {
+                var host = new ToolStripControlHost(BarEditor.Create(editItem)) { ToolTipText = item.Caption };
+                item.AddLink(() => host.Enabled = item.Enabled);
+                return host;
+            }
             else if (item is BarButtonItem split && split.DropDownEnabled && (split.ButtonStyle == BarButtonStyle.DropDown || split.ButtonStyle == BarButtonStyle.CheckDropDown))
             {
                 var splitButton = new ToolStripSplitButton();

@@ -71,9 +71,27 @@ namespace DevExpress.XtraBars.Ribbon
             buttons.ResumeLayout(true);
         }
 
-        private Button CreateButton(BarItemLink link)
+        private Control CreateButton(BarItemLink link)
         {
             var item = link.Item;
+            if (item is BarEditItem editItem)
+            {
+                var panel = new FlowLayoutPanel { FlowDirection = FlowDirection.TopDown, AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, Margin = new Padding(2), WrapContents = false };
+                var caption = new Label { AutoSize = true };
+                panel.Controls.Add(caption);
+                panel.Controls.Add(BarEditor.Create(editItem));
+                item.AddLink(() =>
+                {
+                    if (!panel.IsDisposed)
+                    {
+                        caption.Text = link.Caption;
+                        panel.Enabled = item.Enabled;
+                        panel.Visible = item.IsVisible && link.Visible;
+                    }
+                });
+                return panel;
+            }
+
             var button = new Button
             {
                 FlatStyle = FlatStyle.Flat,
