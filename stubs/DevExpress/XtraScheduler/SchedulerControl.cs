@@ -468,6 +468,7 @@ namespace DevExpress.XtraScheduler
             var cache = new GraphicsCache(e.Graphics);
             e.Graphics.Clear(BackColor);
             var layout = ActiveView.CreateLayout(ClientRectangle, Font.Height + 6);
+            ActiveView.ViewInfo = layout.ViewInfo;
             foreach (var header in layout.Headers)
             {
                 Draw(CustomDrawDayHeader, cache, header, () => DrawHeader(e.Graphics, header));
@@ -524,8 +525,6 @@ namespace DevExpress.XtraScheduler
             {
                 DrawDependencies(e.Graphics, layout.ViewInfo);
             }
-
-            ActiveView.ViewInfo = layout.ViewInfo;
         }
 
         /// <summary>Draws an arrow from each shown parent appointment's end to its dependent's start.</summary>
