@@ -61,6 +61,7 @@ namespace DevExpress.XtraRichEdit
 		private string boxText = string.Empty;
 		private bool toBox, fromBox, pendingFlush, pendingHighlight, highlighting;
 		private bool modified;
+		private Tuple<int, int> pendingSelection;
 
 		public RichEditControl()
 		{
@@ -69,8 +70,17 @@ namespace DevExpress.XtraRichEdit
 			services.Add(typeof(IRichEditCommandFactoryService), new RichEditCommandFactoryService(this));
 			document.ResolveUri = uri => GetService<IUriStreamService>()?.GetStream(uri);
 			document.InlinePictures = () => Options.DocumentCapabilities.InlinePictures != DocumentCapability.Disabled;
-			document.GetSelection = () => Tuple.Create(SelectionStart, SelectionLength);
-			document.SetSelection = (start, length) => Select(start, length);
+			// Mono's box can count one character too many after a formatting change; the selected
+			// text has the right length.
+			document.GetSelection = () => pendingSelection ?? Tuple.Create(SelectionStart, SelectionLength == 0 ? 0 : Math.Min(SelectionLength, SelectedText.Length));
+			// During an update the box still shows the old text, so the selection waits for it.
+			document.SetSelection = (start, length) =>
+			{
+				if (document.Updating)
+					pendingSelection = Tuple.Create(start, length);
+				else
+					Select(start, length);
+			};
 			document.RawModel.Changed += OnModelChanged;
 			document.Updated += (s, e) =>
 			{
@@ -78,6 +88,12 @@ namespace DevExpress.XtraRichEdit
 					Highlight();
 				if (pendingFlush)
 					Flush();
+				else if (pendingSelection != null)
+				{
+					var selection = pendingSelection;
+					pendingSelection = null;
+					Select(selection.Item1, selection.Item2);
+				}
 			};
 			document.HighlightApplied += (s, e) =>
 			{
@@ -276,7 +292,9 @@ namespace DevExpress.XtraRichEdit
 		private void Flush()
 		{
 			pendingFlush = false;
-			int start = SelectionStart, length = SelectionLength;
+			var selection = document.GetSelection();
+			pendingSelection = null;
+			int start = selection.Item1, length = selection.Item2;
 			toBox = true;
 			try
 			{
@@ -324,6 +342,29 @@ namespace DevExpress.XtraRichEdit
 				}
 			}
 			base.OnTextChanged(e);
+		}
+
+		/// <summary>The clipboard keys run the control's clipboard commands, which work on the document (its links, lists, pictures).</summary>
+		private static readonly Dictionary<Keys, RichEditCommandId> ClipboardKeys = new Dictionary<Keys, RichEditCommandId>
+		{
+			{ Keys.Control | Keys.C, RichEditCommandId.CopySelection }, { Keys.Control | Keys.Insert, RichEditCommandId.CopySelection },
+			{ Keys.Control | Keys.X, RichEditCommandId.CutSelection }, { Keys.Shift | Keys.Delete, RichEditCommandId.CutSelection },
+			{ Keys.Control | Keys.V, RichEditCommandId.PasteSelection }, { Keys.Shift | Keys.Insert, RichEditCommandId.PasteSelection }
+		};
+
+		protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
+		{
+			if (ClipboardKeys.TryGetValue(keyData, out var id) && !removedShortcuts.Contains(keyData) && !shortcuts.ContainsKey(keyData))
+			{
+				var command = GetService<IRichEditCommandFactoryService>()?.CreateCommand(id);
+				if (command != null)
+				{
+					if (command.CanExecute())
+						command.Execute();
+					return true;
+				}
+			}
+			return base.ProcessCmdKey(ref msg, keyData);
 		}
 
 		protected override void OnKeyDown(KeyEventArgs e)

@@ -315,8 +315,9 @@ namespace DevExpress.XtraRichEdit.Internal
 		private static Span Moved(Span s, int pos, int count)
 		{
 			var c = s.Clone();
-			c.Start = Math.Min(c.Start, count) + pos;
-			c.Length = Math.Max(0, Math.Min(c.End, count) + pos - c.Start);
+			int end = Math.Min(s.End, count) + pos;
+			c.Start = Math.Min(s.Start, count) + pos;
+			c.Length = Math.Max(0, end - c.Start);
 			return c;
 		}
 
