@@ -33,6 +33,8 @@ namespace DevExpress.XtraRichEdit.Internal
 			public Span Link, Bookmark, Cell;
 			public TableData Table;
 			public int ListIndex = -2;
+			/// <summary>The number of characters read when the element opened.</summary>
+			public int Start;
 		}
 
 		private readonly DocModel doc = new DocModel();
@@ -188,6 +190,7 @@ namespace DevExpress.XtraRichEdit.Internal
 				Break();
 			else
 				FlushSpace();
+			frame.Start = elems.Count;
 			switch (tag)
 			{
 				case "b": case "strong": frame.Char.Bold = true; break;
@@ -277,13 +280,14 @@ namespace DevExpress.XtraRichEdit.Internal
 			while (stack.Count > 1)
 			{
 				var frame = stack.Peek();
-				bool emptyParagraph = (frame.Tag == "p" || frame.Tag == "li") && !paragraphHasContent;
+				// An element with nothing in it still makes a paragraph (an empty cell too).
+				bool emptyParagraph = (frame.Tag == "p" || frame.Tag == "li" || frame.Cell != null) && elems.Count == frame.Start;
 				if (Blocks.Contains(frame.Tag) && frame.Tag != "tr" && frame.Tag != "table" && frame.Tag != "ul" && frame.Tag != "ol")
 				{
 					// A lone non-breaking space is how an empty paragraph is written.
 					if (paragraphHasContent && elems.Count > 0 && elems[elems.Count - 1].Ch == '\u00A0' && (elems.Count == 1 || elems[elems.Count - 2].Ch == DocModel.ParagraphMark))
 						elems.RemoveAt(elems.Count - 1);
-					if (paragraphHasContent || emptyParagraph || frame.Cell != null)
+					if (paragraphHasContent || emptyParagraph)
 						Mark();
 				}
 				stack.Pop();
