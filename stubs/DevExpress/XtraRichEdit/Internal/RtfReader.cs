@@ -42,6 +42,9 @@ namespace DevExpress.XtraRichEdit.Internal
 		private TableData table;
 		private List<Span> row;
 		private int cellStart = -1;
+		// The right edges (\cellx) of the current row's cells, and each read cell's left and right edge.
+		private List<int> rowEdges = new List<int>();
+		private readonly Dictionary<Span, Tuple<int, int>> cellEdges = new Dictionary<Span, Tuple<int, int>>();
 
 		public static DocModel Read(string rtf)
 		{
@@ -306,7 +309,11 @@ namespace DevExpress.XtraRichEdit.Internal
 					if (table == null)
 						table = new TableData();
 					row = new List<Span>();
+					rowEdges = new List<int>();
 					cellStart = -1;
+					break;
+				case "cellx":
+					rowEdges.Add(p ?? 0);
 					break;
 				case "intbl":
 					if (table == null)
@@ -320,7 +327,13 @@ namespace DevExpress.XtraRichEdit.Internal
 					if (cellStart < 0)
 						cellStart = elems.Count;
 					Add(DocModel.ParagraphMark, s);
-					row?.Add(new Span { Start = cellStart, Length = elems.Count - cellStart, GrowAtStart = true });
+					if (row != null)
+					{
+						var span = new Span { Start = cellStart, Length = elems.Count - cellStart, GrowAtStart = true };
+						if (row.Count < rowEdges.Count)
+							cellEdges[span] = Tuple.Create(row.Count == 0 ? 0 : rowEdges[row.Count - 1], rowEdges[row.Count]);
+						row.Add(span);
+					}
 					cellStart = -1;
 					break;
 				case "row":
@@ -339,7 +352,13 @@ namespace DevExpress.XtraRichEdit.Internal
 		private void EndTable()
 		{
 			if (table != null && table.Rows.Count > 0)
+			{
+				// A cell spans the columns whose right edges (of any row) lie within it.
+				var edges = table.Cells.Where(cellEdges.ContainsKey).Select(c => cellEdges[c].Item2).Distinct().ToList();
+				foreach (var cell in table.Cells.Where(cellEdges.ContainsKey))
+					cell.ColSpan = Math.Max(1, edges.Count(e => e > cellEdges[cell].Item1 && e <= cellEdges[cell].Item2));
 				doc.Tables.Add(table);
+			}
 			table = null;
 		}
 

@@ -65,7 +65,7 @@ namespace DevExpress.XtraRichEdit.Internal
 			{
 				int end = marks[p];
 				var pf = doc.Elems[end].Para ?? new ParaFmt();
-				doc.TableOf(start, out Span cell);
+				var table = doc.TableOf(start, out Span cell);
 				var tableRow = cell == null ? null : doc.Tables.SelectMany(t => t.Rows).First(r => r.Contains(cell));
 				// A rich text box shows the cells as paragraphs (not every box reads RTF tables).
 				if (display)
@@ -73,12 +73,12 @@ namespace DevExpress.XtraRichEdit.Internal
 				if (cell != null && tableRow[0] == cell)
 				{
 					body.Append("\\trowd");
-					int right = 0;
+					int right = 0, columns = table.Rows.Max(r => r.Sum(c => c.ColSpan));
 					foreach (var c in tableRow)
 					{
 						if (c.BottomBorder != TableBorderLineStyle.None)
 							body.Append("\\clbrdrb\\brdrs\\brdrw10");
-						right += 9000 / tableRow.Count * c.ColSpan;
+						right += 9000 / columns * c.ColSpan;
 						body.Append("\\cellx").Append(right);
 					}
 					body.Append(' ');
@@ -104,7 +104,9 @@ namespace DevExpress.XtraRichEdit.Internal
 					else
 						body.Append("{\\pntext ").Append(number).Append(".\\tab}{\\*\\pn\\pnlvlbody\\pndec\\pnstart").Append(list.Start).Append("\\pnindent0{\\pntxta.}}");
 				}
-				body.Append(' ');
+				// A space ends the last control word (after a group it would be text).
+				if (body[body.Length - 1] != '}')
+					body.Append(' ');
 				WriteRuns(start, end);
 				if (display && p == marks.Count - 1 && cell == null)
 					break;
