@@ -134,7 +134,7 @@ namespace DevExpress.XtraRichEdit
 				: value == XtraEditors.Controls.BorderStyles.Simple || value == XtraEditors.Controls.BorderStyles.Flat ? System.Windows.Forms.BorderStyle.FixedSingle : System.Windows.Forms.BorderStyle.Fixed3D;
 		}
 
-		/// <summary>The spell checker that checks the text as it is typed (null for none).</summary>
+		/// <summary>The spell checker set for the control (null for none); this stand-in marks no words on screen.</summary>
 		public XtraSpellChecker.ISpellChecker SpellChecker { get; set; }
 
 		public float DpiX => Dpi(g => g.DpiX);
