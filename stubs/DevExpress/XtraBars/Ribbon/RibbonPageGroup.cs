@@ -3,6 +3,7 @@
 // with its large image above its caption; a click raises the item's ItemClick. The buttons are
 // made again whenever the links change.
 using System.Drawing;
+using System.Linq;
 using System.Windows.Forms;
 using DevExpress.XtraBars.Ribbon.Drawing;
 
@@ -56,7 +57,7 @@ namespace DevExpress.XtraBars.Ribbon
         private void ShowLinks()
         {
             buttons.SuspendLayout();
-            foreach (Control old in buttons.Controls)
+            foreach (var old in buttons.Controls.Cast<Control>().ToArray())
             {
                 old.Dispose();
             }
@@ -70,9 +71,27 @@ namespace DevExpress.XtraBars.Ribbon
             buttons.ResumeLayout(true);
         }
 
-        private Button CreateButton(BarItemLink link)
+        private Control CreateButton(BarItemLink link)
         {
             var item = link.Item;
+            if (item is BarEditItem editItem)
+            {
+                var panel = new FlowLayoutPanel { FlowDirection = FlowDirection.TopDown, AutoSize = true, AutoSizeMode = AutoSizeMode.GrowAndShrink, Margin = new Padding(2), WrapContents = false };
+                var caption = new Label { AutoSize = true };
+                panel.Controls.Add(caption);
+                panel.Controls.Add(BarEditor.Create(editItem));
+                item.AddLink(() =>
+                {
+                    if (!panel.IsDisposed)
+                    {
+                        caption.Text = link.Caption;
+                        panel.Enabled = item.Enabled;
+                        panel.Visible = item.IsVisible && link.Visible;
+                    }
+                });
+                return panel;
+            }
+
             var button = new Button
             {
                 FlatStyle = FlatStyle.Flat,
