@@ -1,6 +1,5 @@
 using DevExpress.XtraNavBar;
 using DevExpress.XtraNavBar.ViewInfo;
-using DevExpress.Utils.Paint;
 using DevExpress.Utils.Drawing;
 using System.Drawing;
 

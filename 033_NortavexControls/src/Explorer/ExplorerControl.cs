@@ -7,7 +7,6 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.BW2Client.Extensions.MenuActions;
-using DevExpress.Utils.Extensions;
 using DevExpress.XtraBars;
 using DevExpress.XtraLayout;
 using DevExpress.XtraEditors;

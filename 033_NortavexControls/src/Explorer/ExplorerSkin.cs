@@ -8,7 +8,6 @@ using System.Windows.Forms;
 using DevExpress.XtraBars;
 using DevExpress.Utils;
 using DevExpress.XtraEditors.Repository;
-using DevExpress.XtraEditors.Drawing;
 using DevExpress.Skins;
 using DevExpress.Skins.XtraForm;
 

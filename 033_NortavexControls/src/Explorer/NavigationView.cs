@@ -1,5 +1,4 @@
 using OblaTec.BW2Browser;
-using DevExpress.Utils.Navigation;
 using DevExpress.XtraBars.Navigation;
 using DevExpress.XtraNavBar;
 using System;

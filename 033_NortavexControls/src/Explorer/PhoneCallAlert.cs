@@ -2,7 +2,6 @@ using OblaTec.BW2Browser;
 using DevExpress.Skins;
 using DevExpress.Utils;
 using DevExpress.Utils.Serializing;
-using DevExpress.Utils.Serializing.Helpers;
 using DevExpress.XtraBars;
 using DevExpress.XtraBars.Alerter;
 using System;

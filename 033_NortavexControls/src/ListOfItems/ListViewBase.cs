@@ -7,7 +7,6 @@ using OblaTec.BW2Browser.Skin;
 
 using DevExpress.Data;
 using DevExpress.Utils;
-using DevExpress.XtraEditors.Container;
 using DevExpress.XtraGrid;
 using DevExpress.XtraGrid.Columns;
 using DevExpress.XtraGrid.Views.Base;

@@ -1,4 +1,3 @@
-using DevExpress.Utils.Svg;
 using DevExpress.XtraBars;
 using DevExpress.XtraBars.Ribbon;
 using OblaTec.BW2Browser.Tools;

@@ -1,5 +1,4 @@
 using DevExpress.Utils.Drawing;
-using DevExpress.Utils.Svg;
 using DevExpress.XtraBars;
 using DevExpress.XtraBars.Ribbon;
 using OblaTec.BW2Browser.Tools;

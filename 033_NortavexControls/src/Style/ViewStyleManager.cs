@@ -2,7 +2,6 @@ namespace Nortavex.Controls.Style
 {
     using System.Drawing;
 
-    using DevExpress.XtraEditors.Container;
 
     using OblaTec.BW2Browser.Skin;
 

@@ -1,6 +1,5 @@
 using System.Windows.Forms;
 using DevExpress.XtraEditors;
-using DevExpress.XtraEditors.Drawing;
 using System.Drawing;
 
 namespace Nortavex.Controls.Explorer.NotificationCenter

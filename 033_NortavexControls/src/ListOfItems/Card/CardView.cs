@@ -8,7 +8,6 @@ using OblaTec.BW2Browser.Skin;
 
 using DevExpress.Data;
 using DevExpress.Utils;
-using DevExpress.XtraEditors.Container;
 using DevExpress.XtraEditors.Controls;
 using DevExpress.XtraEditors.Repository;
 using DevExpress.XtraGrid.Columns;

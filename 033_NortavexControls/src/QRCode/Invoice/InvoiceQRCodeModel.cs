@@ -1,4 +1,3 @@
-using DevExpress.Utils.MVVM;
 using System;
 using System.Collections.Generic;
 

@@ -1,5 +1,4 @@
 using OblaTec.BW2Browser.Skin;
-using DevExpress.Utils.MVVM;
 using System.Drawing;
 
 namespace Nortavex.Controls.QRCode.Invoice
