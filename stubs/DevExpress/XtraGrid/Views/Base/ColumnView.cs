@@ -688,8 +688,12 @@ namespace DevExpress.XtraGrid.Views.Base
                 }
 
                 grid.MultiSelect = OptionsSelection.MultiSelect;
-                grid.RowCount = 0;
-                grid.RowCount = rows.Count;
+                grid.Rows.Clear();
+                if (grid.ColumnCount > 0 && rows.Count > 0)
+                {
+                    grid.Rows.Add(rows.Count);
+                }
+
                 grid.ClearSelection();
                 for (var handle = 0; handle < rows.Count && selected.Count > 0; handle++)
                 {
