@@ -29,6 +29,13 @@ namespace DevExpress.XtraBars
             return Insert(Count, item);
         }
 
+        public BarItemLink Add(BarItem item, bool beginGroup)
+        {
+            var link = Insert(Count, item);
+            link.BeginGroup = beginGroup;
+            return link;
+        }
+
         public BarItemLink Insert(int index, BarItem item)
         {
             var link = item is BarButtonItem ? new BarButtonItemLink(item, this) : new BarItemLink(item, this);

@@ -48,7 +48,7 @@ namespace DevExpress.XtraBars.Docking
             }
         }
 
-        public IReadOnlyList<DockPanel> Panels => panels;
+        public DockPanelCollection Panels => new DockPanelCollection(panels);
 
         public int Count => panels.Count;
 
@@ -189,6 +189,34 @@ namespace DevExpress.XtraBars.Docking
                     manager.AddPanel(panel);
                 }
             }
+        }
+    }
+
+    /// <summary>The panels of a dock manager, by position or by id.</summary>
+    public class DockPanelCollection : IReadOnlyList<DockPanel>
+    {
+        private readonly List<DockPanel> panels;
+
+        internal DockPanelCollection(List<DockPanel> panels)
+        {
+            this.panels = panels;
+        }
+
+        public int Count => panels.Count;
+
+        public DockPanel this[int index] => panels[index];
+
+        /// <summary>The panel with that id, or null.</summary>
+        public DockPanel this[Guid id] => panels.FirstOrDefault(p => p.ID == id);
+
+        public IEnumerator<DockPanel> GetEnumerator()
+        {
+            return panels.GetEnumerator();
+        }
+
+        System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator()
+        {
+            return GetEnumerator();
         }
     }
 

@@ -4,7 +4,9 @@
 // QueryPeekFormContent for a control and shows it in a drop-down. A right click shows the menu of
 // groups, which PopupMenuShowing may change.
 using System;
+using System.Collections.Generic;
 using System.ComponentModel;
+using System.Linq;
 using System.Drawing;
 using System.Windows.Forms;
 using DevExpress.Utils.Menu;
@@ -63,6 +65,12 @@ namespace DevExpress.XtraBars.Navigation
         public void EndInit()
         {
             ShowItems();
+        }
+
+        /// <summary>The items that do not fit and stand in the overflow menu.</summary>
+        public List<NavigationBarItem> GetHiddenItems()
+        {
+            return Items.OfType<ToolStripItem>().Where(i => i.IsOnOverflow).Select(i => i.Tag).OfType<NavigationBarItem>().ToList();
         }
 
         public void HidePeekForm()
@@ -232,10 +240,9 @@ namespace DevExpress.XtraBars.Navigation
 
     public enum CustomizationButtonVisibility
     {
-        Default,
+        Auto,
         AlwaysVisible,
-        AutoHidden,
-        Hidden,
+        AlwaysHidden,
     }
 
     public enum OfficeNavigationBarViewMode

@@ -46,7 +46,7 @@ namespace DevExpress.XtraBars.Navigation
         public UserLookAndFeel LookAndFeel { get; } = new UserLookAndFeel();
 
         /// <summary>The layout of the buttons; its Buttons list holds one entry a shown button.</summary>
-        public object ViewInfo => viewInfo;
+        public TileNavPaneViewInfo ViewInfo => viewInfo;
 
         public NavElement SelectedElement
         {
@@ -189,18 +189,27 @@ namespace DevExpress.XtraBars.Navigation
     }
 
     /// <summary>The layout of a tile nav pane: where each button is shown.</summary>
-    internal class TileNavPaneViewInfo
+    public class TileNavPaneViewInfo
     {
+        private readonly TileNavPane pane;
+
 #pragma warning disable IDE0044
         // Read by callers by name through reflection.
         private readonly List<TileNavButtonViewInfo> Buttons = new List<TileNavButtonViewInfo>();
 #pragma warning restore IDE0044
 
-        public TileNavPaneViewInfo(TileNavPane pane)
+        internal TileNavPaneViewInfo(TileNavPane pane)
         {
+            this.pane = pane;
         }
 
         internal List<TileNavButtonViewInfo> ButtonList => Buttons;
+
+        /// <summary>Lays the buttons out in the bounds, so their view infos have their places.</summary>
+        public void Calc(Rectangle bounds)
+        {
+            pane.PerformLayout();
+        }
     }
 
     public class TileNavButtonViewInfo

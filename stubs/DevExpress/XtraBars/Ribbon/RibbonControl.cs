@@ -24,6 +24,8 @@ namespace DevExpress.XtraBars.Ribbon
         private readonly ToolStrip toolStrip;
         private RibbonViewInfo viewInfo;
         private bool minimized;
+        private int updateLevel;
+        private System.Collections.Generic.List<Action> defaultLayout = new System.Collections.Generic.List<Action>();
         private CommandLayout commandLayout = CommandLayout.Classic;
 
         public RibbonControl()
@@ -60,7 +62,7 @@ namespace DevExpress.XtraBars.Ribbon
         /// <summary>Raised after a link of the ribbon or its status bar is drawn, to draw over it.</summary>
         public event RibbonItemCustomDrawEventHandler CustomDrawItem;
 
-        public event EventHandler CommandLayoutChanged;
+        public event EventHandler<CommandLayoutChangedEventArgs> CommandLayoutChanged;
 
         public RibbonBarItems Items { get; }
 
@@ -105,7 +107,7 @@ namespace DevExpress.XtraBars.Ribbon
 
                 commandLayout = value;
                 Height = minimized ? MinimizedHeight : value == CommandLayout.Simplified ? SimplifiedHeight : RibbonHeight;
-                CommandLayoutChanged?.Invoke(this, EventArgs.Empty);
+                CommandLayoutChanged?.Invoke(this, new CommandLayoutChangedEventArgs(value));
             }
         }
 
@@ -152,6 +154,52 @@ namespace DevExpress.XtraBars.Ribbon
 
         /// <summary>The ribbon's layout information, made by CreateViewInfo.</summary>
         public RibbonViewInfo ViewInfo => viewInfo ?? (viewInfo = CreateViewInfo());
+
+        /// <summary>Holds back showing the pages until EndUpdate.</summary>
+        public void BeginUpdate()
+        {
+            updateLevel++;
+        }
+
+        public void EndUpdate()
+        {
+            if (updateLevel > 0 && --updateLevel == 0)
+            {
+                ShowPages();
+            }
+        }
+
+        /// <summary>Remembers which pages, groups and links are shown, for RestoreDefaultLayout.</summary>
+        public void SetCurrentLayoutAsDefault()
+        {
+            defaultLayout = new System.Collections.Generic.List<Action>();
+            foreach (var page in Pages)
+            {
+                var pageVisible = page.Visible;
+                defaultLayout.Add(() => page.Visible = pageVisible);
+                foreach (var group in page.Groups)
+                {
+                    var groupVisible = group.Visible;
+                    defaultLayout.Add(() => group.Visible = groupVisible);
+                    foreach (BarItemLink link in group.ItemLinks)
+                    {
+                        var linkVisible = link.Visible;
+                        defaultLayout.Add(() => link.Visible = linkVisible);
+                    }
+                }
+            }
+        }
+
+        /// <summary>Shows the pages, groups and links as SetCurrentLayoutAsDefault found them.</summary>
+        public void RestoreDefaultLayout()
+        {
+            foreach (var restore in defaultLayout)
+            {
+                restore();
+            }
+
+            ShowPages();
+        }
 
         public void BeginInit()
         {
@@ -244,6 +292,11 @@ namespace DevExpress.XtraBars.Ribbon
 
         private void ShowPages()
         {
+            if (updateLevel > 0)
+            {
+                return;
+            }
+
             var selected = tabs.SelectedTab;
             tabs.TabPages.Clear();
             foreach (var page in Pages)
@@ -283,6 +336,16 @@ namespace DevExpress.XtraBars.Ribbon
                 toolStrip.Items.Add(menuItem);
             }
         }
+    }
+
+    public class CommandLayoutChangedEventArgs : EventArgs
+    {
+        public CommandLayoutChangedEventArgs(CommandLayout commandLayout)
+        {
+            CommandLayout = commandLayout;
+        }
+
+        public CommandLayout CommandLayout { get; }
     }
 
     public enum CommandLayout

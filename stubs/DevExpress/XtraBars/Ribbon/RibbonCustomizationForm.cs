@@ -20,6 +20,7 @@ namespace DevExpress.XtraBars.Ribbon
             var cancel = new Button { Text = "Cancel", DialogResult = DialogResult.Cancel };
             var ok = new Button { Text = "OK", DialogResult = DialogResult.OK };
             ResetRibbonDropDownButton = new Button { Text = "Reset" };
+            ResetRibbonDropDownButton.Click += (s, e) => ribbon?.RestoreDefaultLayout();
             buttons.Controls.AddRange(new Control[] { cancel, ok, ResetRibbonDropDownButton });
             RibbonCustomizationControl = new Panel { Dock = DockStyle.Fill };
             Controls.Add(RibbonCustomizationControl);

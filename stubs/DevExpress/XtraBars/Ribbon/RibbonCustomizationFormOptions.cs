@@ -8,8 +8,8 @@ namespace DevExpress.XtraBars.Ribbon
     {
         public bool AllowLinkCustomization { get; set; } = true;
 
-        public DefaultBoolean AllowEditBarItemPopups { get; set; } = DefaultBoolean.Default;
+        public bool AllowEditBarItemPopups { get; set; } = true;
 
-        public DefaultBoolean AllowBarSubItems { get; set; } = DefaultBoolean.Default;
+        public bool AllowBarSubItems { get; set; } = true;
     }
 }
