@@ -5,7 +5,7 @@ namespace Nortavex.Controls.Style
 
     using OblaTec.BW2Browser.Skin;
 
-    internal interface IViewStyleManager<in TView>
+    public interface IViewStyleManager<in TView>
     {
         #region Public Methods and Operators
 
