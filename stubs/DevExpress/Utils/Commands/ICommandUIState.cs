@@ -1,4 +1,5 @@
-// Stand-in for DevExpress.Utils.Commands.ICommandUIState (no registry serves DevExpress): the type the parts name; its members follow their callers.
+// Stand-in for DevExpress.Utils.Commands.ICommandUIState (no registry serves DevExpress): the state a
+// command gives the menu entry or button that shows it: enabled, visible, checked, value.
 namespace DevExpress.Utils.Commands
 {
     public interface ICommandUIState

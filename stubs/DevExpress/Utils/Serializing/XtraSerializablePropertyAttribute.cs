@@ -1,4 +1,5 @@
-// Stand-in for DevExpress.Utils.Serializing.XtraSerializablePropertyAttribute (no registry serves DevExpress): the type the parts name; its members follow their callers.
+// Stand-in for DevExpress.Utils.Serializing.XtraSerializablePropertyAttribute (no registry serves
+// DevExpress): marks a property that a layout save writes out.
 namespace DevExpress.Utils.Serializing
 {
     public class XtraSerializablePropertyAttribute : System.Attribute
