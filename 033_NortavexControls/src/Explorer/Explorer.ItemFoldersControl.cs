@@ -121,7 +121,7 @@ namespace Nortavex.Controls.Explorer
 
             editor = new RepositoryItemRichTextEdit();
             // Folder captions are rendered as HTML.
-            editor.DocumentFormat = DocumentFormat.Html;
+            editor.DocumentFormat = DevExpress.XtraRichEdit.DocumentFormat.Html;
             this.folders.RepositoryItems.Add(editor);
 
             column.ColumnEdit = editor;
