@@ -12,6 +12,9 @@ namespace DevExpress.LookAndFeel
 
         public bool UseDefaultLookAndFeel { get; set; } = true;
 
+        /// <summary>Kept only: WinForms controls follow the system's visual styles anyway.</summary>
+        public bool UseWindowsXPTheme { get; set; }
+
         public event System.EventHandler StyleChanged;
 
         /// <summary>Paints flat: the Flat style, not the default look and feel.</summary>

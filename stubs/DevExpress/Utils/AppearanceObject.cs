@@ -27,5 +27,40 @@ namespace DevExpress.Utils
         public TextOptions TextOptions { get; } = new TextOptions();
 
         public AppearanceOptions Options { get; } = new AppearanceOptions();
+
+        /// <summary>The picture painted in the element's background.</summary>
+        public Image Image { get; set; }
+
+        private int updateCount;
+
+        /// <summary>Groups changes; the stand-in paints from the values when asked, so nothing waits.</summary>
+        public void BeginUpdate()
+        {
+            updateCount++;
+        }
+
+        public void EndUpdate()
+        {
+            if (updateCount > 0)
+            {
+                updateCount--;
+            }
+        }
+
+        public StringFormat GetStringFormat()
+        {
+            return TextOptions.GetStringFormat();
+        }
+
+        public StringFormat GetStringFormat(TextOptions defaults)
+        {
+            return TextOptions.GetStringFormat(defaults);
+        }
+
+        /// <summary>A brush of BorderColor.</summary>
+        public Brush GetBorderBrush(DevExpress.Utils.Drawing.GraphicsCache cache)
+        {
+            return new SolidBrush(BorderColor);
+        }
     }
 }

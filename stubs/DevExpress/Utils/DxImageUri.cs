@@ -10,7 +10,7 @@ namespace DevExpress.Utils
             Uri = uri;
         }
 
-        public string Uri { get; }
+        public string Uri { get; set; }
 
         public static explicit operator DxImageUri(string uri) => new DxImageUri(uri);
 

@@ -15,8 +15,12 @@ namespace DevExpress.Utils
 
         public bool AllowHtmlText { get; set; }
 
+        /// <summary>The object the last hint was asked for.</summary>
+        public object ActiveObject { get; private set; }
+
         public void ShowHint(ToolTipControllerShowEventArgs args, Control control, Point location)
         {
+            ActiveObject = args.SelectedObject;
             OnBeforeShow(args);
             if (!args.Show || string.IsNullOrEmpty(args.ToolTip))
             {

@@ -27,6 +27,19 @@ namespace DevExpress.XtraEditors
             }
         }
 
+        /// <summary>The caption with HTML tags; the window's title shows it without the tags.</summary>
+        public string HtmlText
+        {
+            get => htmlText;
+            set
+            {
+                htmlText = value;
+                Text = System.Text.RegularExpressions.Regex.Replace(value ?? string.Empty, "<[^>]*>", string.Empty);
+            }
+        }
+
+        private string htmlText;
+
         private FormIconOptions iconOptions;
         private bool closeBox = true;
 

@@ -246,6 +246,12 @@ namespace DevExpress.XtraGrid
             mainView?.RaiseMouseDown(DevExpress.Utils.DXMouseEventArgs.GetMouseArgs(e));
         }
 
+        protected override void OnMouseMove(MouseEventArgs e)
+        {
+            base.OnMouseMove(e);
+            mainView?.RaiseMouseMove(DevExpress.Utils.DXMouseEventArgs.GetMouseArgs(e));
+        }
+
         protected override void OnMouseUp(MouseEventArgs e)
         {
             base.OnMouseUp(e);

@@ -39,6 +39,8 @@ namespace DevExpress.XtraScheduler
         private int updateLevel;
         private DragState drag;
 
+        private AppointmentViewInfo hinted;
+
         public SchedulerControl()
         {
             DoubleBuffered = true;
@@ -362,6 +364,13 @@ namespace DevExpress.XtraScheduler
             {
                 var over = ActiveView.ViewInfo.AppointmentViewInfos.LastOrDefault(a => a.Bounds.Contains(e.Location));
                 Cursor = over != null && IsResizeEdge(over, e.Location) ? (ActiveView.IsHorizontal ? Cursors.SizeWE : Cursors.SizeNS) : Cursors.Default;
+                if (over != hinted && ToolTipController != null && OptionsView.ToolTipVisibility != ToolTipVisibility.Never)
+                {
+                    // The appointment under the mouse is offered to the tool tip controller, which shows its subject.
+                    hinted = over;
+                    ToolTipController.ShowHint(new DevExpress.Utils.ToolTipControllerShowEventArgs(over, over?.Appointment.Subject), this, new Point(e.X, e.Y + 20));
+                }
+
                 return;
             }
 

@@ -66,6 +66,47 @@ namespace DevExpress.XtraTreeList
 
         public TreeListOptionsBehavior OptionsBehavior { get; } = new TreeListOptionsBehavior();
 
+        public TreeListOptionsMenu OptionsMenu { get; } = new TreeListOptionsMenu();
+
+        public ShowButtonModeEnum ShowButtonMode { get; set; }
+
+        /// <summary>Never on both: the tree shows no scroll bars.</summary>
+        public ScrollVisibility HorzScrollVisibility
+        {
+            get => horzScrollVisibility;
+            set
+            {
+                horzScrollVisibility = value;
+                Scrollable = horzScrollVisibility != ScrollVisibility.Never || vertScrollVisibility != ScrollVisibility.Never;
+            }
+        }
+
+        public ScrollVisibility VertScrollVisibility
+        {
+            get => vertScrollVisibility;
+            set
+            {
+                vertScrollVisibility = value;
+                Scrollable = horzScrollVisibility != ScrollVisibility.Never || vertScrollVisibility != ScrollVisibility.Never;
+            }
+        }
+
+        private ScrollVisibility horzScrollVisibility;
+        private ScrollVisibility vertScrollVisibility;
+
+        /// <summary>Holds painting until EndInit.</summary>
+        public void BeginInit()
+        {
+            BeginUpdate();
+        }
+
+        /// <summary>Applies ShowButtons and paints again.</summary>
+        public void EndInit()
+        {
+            ShowPlusMinus = OptionsView.ShowButtons;
+            EndUpdate();
+        }
+
         public TreeListOptionsSelection OptionsSelection { get; } = new TreeListOptionsSelection();
 
         public TreeListAppearanceCollection Appearance { get; } = new TreeListAppearanceCollection();

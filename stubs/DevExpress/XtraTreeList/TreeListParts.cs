@@ -23,6 +23,39 @@ namespace DevExpress.XtraTreeList
         public bool AutoWidth { get; set; } = true;
 
         public bool ShowRoot { get; set; } = true;
+
+        /// <summary>False: no expand buttons (the tree draws no plus/minus).</summary>
+        public bool ShowButtons { get; set; } = true;
+
+        /// <summary>Kept only: how the skin paints glyphs and buttons.</summary>
+        public bool AllowGlyphSkinning { get; set; }
+
+        public bool ExpandButtonCentered { get; set; } = true;
+
+        public bool ShowFocusedFrame { get; set; } = true;
+    }
+
+    public class TreeListOptionsMenu
+    {
+        /// <summary>Kept only: the stand-in shows no column header menu.</summary>
+        public bool EnableColumnMenu { get; set; } = true;
+    }
+
+    public enum ScrollVisibility
+    {
+        Auto,
+        Always,
+        Never,
+    }
+
+    /// <summary>When cell editors show their buttons.</summary>
+    public enum ShowButtonModeEnum
+    {
+        Default,
+        ShowAlways,
+        ShowForFocusedRow,
+        ShowForFocusedCell,
+        ShowOnlyInEditor,
     }
 
     public class TreeListOptionsBehavior

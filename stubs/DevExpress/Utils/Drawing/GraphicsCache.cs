@@ -47,6 +47,12 @@ namespace DevExpress.Utils.Drawing
             Graphics.DrawString(text, font, brush, bounds, format);
         }
 
+        /// <summary>The size the text takes in the font, wrapped at maxWidth.</summary>
+        public SizeF CalcTextSize(string text, Font font, StringFormat format, int maxWidth)
+        {
+            return Graphics.MeasureString(text, font, maxWidth, format);
+        }
+
         public void DrawImage(Image image, Point location)
         {
             Graphics.DrawImage(image, location);

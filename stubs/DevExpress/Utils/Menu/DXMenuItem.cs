@@ -49,6 +49,9 @@ namespace DevExpress.Utils.Menu
 
         public bool Visible { get; set; } = true;
 
+        /// <summary>False: the entry is shown greyed out and can't be clicked.</summary>
+        public bool Enabled { get; set; } = true;
+
         public bool CloseMenuOnClick { get; set; } = true;
 
         /// <summary>Raises Click, as a click on the shown menu entry does.</summary>
@@ -56,5 +59,17 @@ namespace DevExpress.Utils.Menu
         {
             Click?.Invoke(this, EventArgs.Empty);
         }
+    }
+
+    /// <summary>A menu entry shown with a check mark when Checked.</summary>
+    public class DXMenuCheckItem : DXMenuItem
+    {
+        public DXMenuCheckItem(string caption, bool check, Image image, EventHandler checkedChanged)
+            : base(caption, checkedChanged, image)
+        {
+            Checked = check;
+        }
+
+        public bool Checked { get; set; }
     }
 }

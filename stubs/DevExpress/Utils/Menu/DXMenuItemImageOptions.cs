@@ -9,6 +9,9 @@ namespace DevExpress.Utils.Menu
     {
         public Image Image { get; set; }
 
+        /// <summary>The larger picture; the stand-in menus show Image.</summary>
+        public Image LargeImage { get; set; }
+
         public string ImageUri { get; set; }
 
         public object SvgImage { get; set; }

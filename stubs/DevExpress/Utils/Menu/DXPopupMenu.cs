@@ -42,7 +42,7 @@ namespace DevExpress.Utils.Menu
                     target.Add(new ToolStripSeparator());
                 }
 
-                var menuItem = new ToolStripMenuItem(item.Caption, item.Image) { Tag = item.Tag };
+                var menuItem = new ToolStripMenuItem(item.Caption, item.Image) { Tag = item.Tag, Enabled = item.Enabled, Checked = item is DXMenuCheckItem check && check.Checked };
                 var source = item;
                 menuItem.Click += (o, e) => source.PerformClick();
                 if (item is DXSubMenuItem subMenu)

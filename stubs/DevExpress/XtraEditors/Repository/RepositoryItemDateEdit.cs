@@ -11,6 +11,12 @@ namespace DevExpress.XtraEditors.Repository
 
         public bool ShowClear { get; set; } = true;
 
+        /// <summary>The drop-down calendar shows a Today button.</summary>
+        public bool ShowToday { get; set; } = true;
+
+        /// <summary>Kept only: the drop-down is a WinForms MonthCalendar in every case.</summary>
+        public CalendarView CalendarView { get; set; }
+
         public DateTime MinValue { get; set; } = DateTime.MinValue;
 
         public DateTime MaxValue { get; set; } = DateTime.MaxValue;
@@ -24,5 +30,13 @@ namespace DevExpress.XtraEditors.Repository
 
             return base.GetDisplayText(format, editValue);
         }
+    }
+
+    public enum CalendarView
+    {
+        Default,
+        Classic,
+        Vista,
+        TouchUI,
     }
 }

@@ -9,6 +9,15 @@ namespace DevExpress.XtraEditors.Repository
         private const int FloatDecimalPlaces = 2;
         private readonly NumericUpDown owner;
 
+        /// <summary>Settings not yet given to an editor: kept on an up-down of their own.</summary>
+        public RepositoryItemSpinEdit()
+            : this(new NumericUpDown())
+        {
+        }
+
+        /// <summary>True: the editor may be emptied to a null value.</summary>
+        public DevExpress.Utils.DefaultBoolean AllowNullInput { get; set; } = DevExpress.Utils.DefaultBoolean.Default;
+
         internal RepositoryItemSpinEdit(NumericUpDown owner)
         {
             this.owner = owner;

@@ -19,6 +19,9 @@ namespace DevExpress.XtraEditors.Repository
         {
         }
 
+        /// <summary>True: the editor may be emptied to a null value.</summary>
+        public DefaultBoolean AllowNullInput { get; set; } = DefaultBoolean.Default;
+
         internal RepositoryItemTextEdit(TextBox owner)
         {
             this.owner = owner;

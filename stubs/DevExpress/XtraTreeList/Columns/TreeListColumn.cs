@@ -87,6 +87,9 @@ namespace DevExpress.XtraTreeList.Columns
         public bool ShowInCustomizationForm { get; set; } = true;
 
         public bool FixedWidth { get; set; }
+
+        /// <summary>Kept only: the stand-in's column headers can't be dragged.</summary>
+        public bool AllowMove { get; set; } = true;
     }
 
     public class TreeListColumnImageOptions

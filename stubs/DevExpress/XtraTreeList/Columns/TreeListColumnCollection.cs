@@ -28,6 +28,14 @@ namespace DevExpress.XtraTreeList.Columns
             return column;
         }
 
+        public void AddRange(TreeListColumn[] columns)
+        {
+            foreach (var column in columns)
+            {
+                Add(column);
+            }
+        }
+
         public TreeListColumn AddVisible(string fieldName)
         {
             var column = AddField(fieldName);

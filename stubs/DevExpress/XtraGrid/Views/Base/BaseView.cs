@@ -14,6 +14,7 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public event MouseEventHandler MouseDown;
         public event MouseEventHandler MouseUp;
+        public event MouseEventHandler MouseMove;
         public event EventHandler DoubleClick;
         public event KeyEventHandler KeyDown;
 
@@ -46,6 +47,8 @@ namespace DevExpress.XtraGrid.Views.Base
         internal void RaiseMouseDown(MouseEventArgs e) => MouseDown?.Invoke(this, e);
 
         internal void RaiseMouseUp(MouseEventArgs e) => MouseUp?.Invoke(this, e);
+
+        internal void RaiseMouseMove(MouseEventArgs e) => MouseMove?.Invoke(this, e);
 
         internal void RaiseDoubleClick(EventArgs e) => DoubleClick?.Invoke(this, e);
 

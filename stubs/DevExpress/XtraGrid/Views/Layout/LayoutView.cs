@@ -8,6 +8,7 @@ using DevExpress.Utils;
 using DevExpress.XtraGrid.Columns;
 using DevExpress.XtraGrid.Views.Base;
 using DevExpress.XtraGrid.Views.Layout.Events;
+using DevExpress.XtraGrid.Views.Layout.ViewInfo;
 
 namespace DevExpress.XtraGrid.Views.Layout
 {
@@ -32,12 +33,18 @@ namespace DevExpress.XtraGrid.Views.Layout
         public event RowObjectCustomDrawEventHandler CustomDrawCardBackground;
 
         /// <summary>The layout every card follows.</summary>
-        public LayoutViewCard TemplateCard { get; } = new LayoutViewCard();
+        public LayoutViewCard TemplateCard { get; set; } = new LayoutViewCard();
+
+        /// <summary>Paints the cards again.</summary>
+        public void Refresh()
+        {
+            GridControl?.Refresh();
+        }
 
         /// <summary>What lies under the point: a card's caption (its row header), a field or nothing.</summary>
         public LayoutViewHitInfo CalcHitInfo(Point point)
         {
-            var info = new LayoutViewHitInfo();
+            var info = new LayoutViewHitInfo { View = this, HitPoint = point };
             if (GridControl == null)
             {
                 return info;

@@ -12,7 +12,10 @@ namespace DevExpress.XtraGrid.Views.Layout
     public class LayoutViewCard : LayoutControlGroup
     {
     }
+}
 
+namespace DevExpress.XtraGrid.Views.Layout.ViewInfo
+{
     public enum LayoutViewHitTest
     {
         None,
@@ -39,7 +42,17 @@ namespace DevExpress.XtraGrid.Views.Layout
         public bool InField => HitTest == LayoutViewHitTest.FieldValue || HitTest == LayoutViewHitTest.FieldCaption;
 
         public bool InFieldValue => HitTest == LayoutViewHitTest.FieldValue;
+
+        /// <summary>The view that was hit.</summary>
+        public LayoutView View { get; set; }
+
+        /// <summary>The point that was tested, in the grid's coordinates.</summary>
+        public Point HitPoint { get; set; }
     }
+}
+
+namespace DevExpress.XtraGrid.Views.Layout
+{
 
     public class LayoutViewCardCaptionImageEventArgs : EventArgs
     {
