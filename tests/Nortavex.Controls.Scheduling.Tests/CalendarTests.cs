@@ -42,7 +42,7 @@ namespace Nortavex.Controls.Scheduling.Tests
                 navigator.GetController().ApplySelection();
 
                 Assert.Equal(SchedulerViewType.Month, calendar.ActiveViewType);
-                Assert.Equal(new TimeInterval(new DateTime(2026, 3, 1), TimeSpan.FromDays(31)), calendar.SelectedInterval);
+                Assert.Equal(new DevExpress.XtraScheduler.TimeInterval(new DateTime(2026, 3, 1), TimeSpan.FromDays(31)), calendar.SelectedInterval);
             }
         }
 
