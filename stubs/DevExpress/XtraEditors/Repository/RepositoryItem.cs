@@ -10,7 +10,7 @@ using DevExpress.XtraEditors.Controls;
 
 namespace DevExpress.XtraEditors.Repository
 {
-    public class RepositoryItem
+    public class RepositoryItem : IDisposable
     {
         private int updateCount;
 
@@ -87,6 +87,15 @@ namespace DevExpress.XtraEditors.Repository
         }
 
         protected virtual void OnPropertiesChanged()
+        {
+        }
+
+        public void Dispose()
+        {
+            Dispose(true);
+        }
+
+        protected virtual void Dispose(bool disposing)
         {
         }
 

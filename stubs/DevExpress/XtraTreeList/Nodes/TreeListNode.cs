@@ -59,7 +59,8 @@ namespace DevExpress.XtraTreeList.Nodes
         {
             var column = columnOrFieldName as TreeListColumn ?? TreeList.Columns[columnOrFieldName as string];
             var value = GetValue(columnOrFieldName);
-            return column == null ? value?.ToString() ?? string.Empty : column.DisplayFormat.GetDisplayText(value);
+            return column == null ? value?.ToString() ?? string.Empty
+                : column.ColumnEdit?.GetDisplayText(column.DisplayFormat, value) ?? column.DisplayFormat.GetDisplayText(value);
         }
     }
 }
