@@ -33,7 +33,7 @@ namespace DevExpress.XtraEditors
     }
 
     /// <summary>Two panels beside each other; SplitterPosition is the width of the first.</summary>
-    public class SplitContainerControl : SplitContainer
+    public class SplitContainerControl : SplitContainer, System.ComponentModel.ISupportInitialize
     {
         private SplitPanelVisibility panelVisibility;
 
@@ -47,6 +47,17 @@ namespace DevExpress.XtraEditors
         }
 
         public event EventHandler SplitterPositionChanged;
+
+        /// <summary>Holds layout until EndInit (Mono's SplitContainer has no BeginInit of its own).</summary>
+        public new void BeginInit()
+        {
+            SuspendLayout();
+        }
+
+        public new void EndInit()
+        {
+            ResumeLayout();
+        }
 
         public new SplitGroupPanel Panel1 { get; }
 

@@ -8,7 +8,7 @@ using DevExpress.XtraEditors.Controls;
 
 namespace DevExpress.XtraGrid.Views.Base
 {
-    public abstract class BaseView : Component
+    public abstract class BaseView : Component, ISupportInitialize
     {
         private int updateCount;
 
@@ -37,6 +37,17 @@ namespace DevExpress.XtraGrid.Views.Base
             {
                 LayoutChanged();
             }
+        }
+
+        /// <summary>Designer code's init bracket: holds layout like BeginUpdate.</summary>
+        public void BeginInit()
+        {
+            BeginUpdate();
+        }
+
+        public void EndInit()
+        {
+            EndUpdate();
         }
 
         public virtual void LayoutChanged()
