@@ -46,6 +46,42 @@ namespace Nortavex.Controls.Tests
 			Assert.Equal(new[] { 2, 3 }, selected);
 		}
 
+		[Fact]
+		public void Tree_nests_rows_under_their_parents_and_refocuses_the_located_row_of_a_new_model()
+		{
+			var tree = new Nortavex.Controls.ListOfItems.Tree.TreeView(new PlainTreeStyle());
+			tree.Init(null, Color.White, () =>
+			{
+				tree.SetTreeFields("Id", "ParentId");
+				tree.AddColumn(new AddColumnInfo { FieldName = "Name" });
+			});
+			var control = (DevExpress.XtraTreeList.TreeList)tree.Control;
+			new Form().Controls.Add(control);
+			tree.Model = Folders((1, null, "Root"), (2, 1, "Child"), (3, 1, "Other"));
+			Assert.Equal(new[] { "Child", "Other" }, control.Nodes.Single().Nodes.Select(n => n.GetDisplayText("Name")));
+
+			control.FocusedNode = control.FindNodeByFieldValue("Id", 3);
+			var next = Folders((3, 1, "Other"), (1, null, "Root"));
+			tree.InitLocateFunc(old => next.DefaultView.Cast<DataRowView>().FirstOrDefault(r => Equals(r["Id"], ((DataRowView)old)["Id"])));
+			tree.Model = next;
+
+			Assert.Equal(3, control.FocusedNode.GetValue("Id"));
+		}
+
+		private static DataTable Folders(params (int Id, int? ParentId, string Name)[] rows)
+		{
+			var table = new DataTable();
+			table.Columns.Add("Id", typeof(int));
+			table.Columns.Add("ParentId", typeof(int));
+			table.Columns.Add("Name", typeof(string));
+			foreach (var row in rows)
+			{
+				table.Rows.Add(row.Id, (object)row.ParentId ?? DBNull.Value, row.Name);
+			}
+
+			return table;
+		}
+
 		private static GridList CreateList()
 		{
 			var list = new GridList(new PlainStyle(), new Context(), new Resources(), null);
@@ -76,6 +112,17 @@ namespace Nortavex.Controls.Tests
 		private sealed class PlainStyle : IViewStyleManager<XtraGridView>
 		{
 			public void ApplyStyle(XtraGridView view)
+			{
+			}
+
+			public void Init(ISkin skin, Color backColor)
+			{
+			}
+		}
+
+		private sealed class PlainTreeStyle : IViewStyleManager<DevExpress.XtraTreeList.TreeList>
+		{
+			public void ApplyStyle(DevExpress.XtraTreeList.TreeList view)
 			{
 			}
 
