@@ -11,6 +11,7 @@ namespace DevExpress.XtraEditors
     {
         private readonly DateTimePicker picker;
         private bool hasValue;
+        private bool setting;
 
         public DateEdit()
             : this(new DateTimePicker { Format = DateTimePickerFormat.Short, ShowCheckBox = true, Checked = false })
@@ -23,8 +24,11 @@ namespace DevExpress.XtraEditors
             this.picker = picker;
             picker.ValueChanged += (s, e) =>
             {
-                hasValue = picker.Checked;
-                OnEditValueChanged();
+                if (!setting)
+                {
+                    hasValue = picker.Checked;
+                    OnEditValueChanged();
+                }
             };
         }
 
@@ -42,18 +46,26 @@ namespace DevExpress.XtraEditors
             set
             {
                 ApplyProperties();
-                if (value == null || value == DBNull.Value)
+                setting = true;
+                try
                 {
-                    hasValue = false;
-                    picker.Checked = false;
+                    if (value == null || value == DBNull.Value)
+                    {
+                        hasValue = false;
+                        picker.Checked = false;
+                    }
+                    else
+                    {
+                        var date = Convert.ToDateTime(value);
+                        date = date < picker.MinDate ? picker.MinDate : date > picker.MaxDate ? picker.MaxDate : date;
+                        hasValue = true;
+                        picker.Checked = true;
+                        picker.Value = date;
+                    }
                 }
-                else
+                finally
                 {
-                    var date = Convert.ToDateTime(value);
-                    date = date < picker.MinDate ? picker.MinDate : date > picker.MaxDate ? picker.MaxDate : date;
-                    hasValue = true;
-                    picker.Value = date;
-                    picker.Checked = true;
+                    setting = false;
                 }
 
                 OnEditValueChanged();
