@@ -1,0 +1,53 @@
+using System.Drawing;
+using DevExpress.XtraRichEdit;
+using DevExpress.XtraRichEdit.API.Native;
+using Nortavex.Controls.TextEditor.TextEditorCommands;
+using Xunit;
+
+namespace Nortavex.Controls.Tests
+{
+	public class TextEditorTests
+	{
+		private static Color? ColorOf(RichEditControl editor, string text)
+		{
+			var properties = editor.Document.BeginUpdateCharacters(editor.Document.FindAll(text, SearchOptions.MatchCase)[0]);
+			editor.Document.EndUpdateCharacters(properties);
+			return properties.ForeColor;
+		}
+
+		[Fact]
+		public void Sql_highlighting_colours_upper_case_keywords_but_not_inside_strings()
+		{
+			using (var editor = new RichEditControl())
+			{
+				editor.Text = "SELECT name FROM t WHERE x = 'a AND b' and y";
+
+				new SyntaxTextEditorControl.SqlSyntaxHighlightService(editor).Execute();
+
+				Assert.Equal(Color.Blue, ColorOf(editor, "SELECT"));
+				Assert.Equal(Color.Red, ColorOf(editor, "'a AND b'"));
+				Assert.Equal(Color.Teal, ColorOf(editor, "and y"));
+			}
+		}
+
+		[Fact]
+		public void Bullet_command_puts_the_selected_paragraphs_in_one_list_and_takes_them_out_again()
+		{
+			using (var editor = new RichEditControl())
+			{
+				editor.Text = "first\r\nsecond\r\nthird";
+				editor.Document.Selection = editor.Document.CreateRange(0, 10);
+				var bullets = new TextEditorBulletedNumberingListCommand(editor, TextEditorBulletedNumberingListCommand.ListType.Bullet);
+
+				bullets.Execute();
+				var paragraphs = editor.Document.Paragraphs;
+				Assert.Equal(paragraphs[0].ListIndex, paragraphs[1].ListIndex);
+				Assert.Equal(NumberingFormat.Bullet, editor.Document.NumberingLists[paragraphs[0].ListIndex].Levels[0].NumberingFormat);
+				Assert.Equal(-1, paragraphs[2].ListIndex);
+
+				bullets.Execute();
+				Assert.Equal(-1, editor.Document.Paragraphs[0].ListIndex);
+			}
+		}
+	}
+}
