@@ -6,6 +6,7 @@
 using System;
 using System.Collections.Generic;
 using System.Drawing;
+using System.Globalization;
 using System.Linq;
 using System.Text;
 using DevExpress.XtraRichEdit.API.Native;
@@ -111,6 +112,19 @@ namespace DevExpress.XtraRichEdit.Internal
 		public int Start = 1;
 		public string Display = "{0}.";
 		public string FontName;
+
+		/// <summary>The text of a list item's number ("3." for {0}.).</summary>
+		public string Number(int number)
+		{
+			try
+			{
+				return string.Format(CultureInfo.InvariantCulture, Display ?? "{0}.", number);
+			}
+			catch (FormatException)
+			{
+				return number + ".";
+			}
+		}
 	}
 
 	internal sealed class DocModel

@@ -64,7 +64,7 @@ namespace DevExpress.XtraRichEdit.Internal
 				sb.Append("</head>");
 			}
 			sb.Append("<body");
-			if (defaultsToCss && (inline || options.ExportRootTag == ExportRootTag.Body))
+			if (defaultsToCss && (inline || options.ExportRootTag == ExportRootTag.Body) && DefaultCss().Length > 0)
 				sb.Append(" style=\"").Append(DefaultCss()).Append('"');
 			sb.Append('>');
 			WriteBody();
@@ -147,7 +147,7 @@ namespace DevExpress.XtraRichEdit.Internal
 				{
 					var list = doc.Lists[pf.ListIndex];
 					int number = list.Start + Enumerable.Range(0, p).Count(i => doc.Elems[marks[i]].Para?.ListIndex == pf.ListIndex);
-					sb.Append(list.Format == NumberingFormat.Bullet ? "&#8226;&#160;" : number + ".&#160;");
+					sb.Append(list.Format == NumberingFormat.Bullet ? "&#8226;&#160;" : WebUtility.HtmlEncode(list.Number(number)) + "&#160;");
 				}
 				int from = Math.Max(start, rangeStart), to = Math.Min(end, rangeEnd);
 				if (from >= to && BookmarksAt(end).Count == 0)

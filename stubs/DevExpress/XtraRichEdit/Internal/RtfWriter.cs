@@ -102,7 +102,7 @@ namespace DevExpress.XtraRichEdit.Internal
 					if (list.Format == NumberingFormat.Bullet)
 						body.Append("{\\pntext\\f").Append(Font("Symbol")).Append("\\'B7\\tab}{\\*\\pn\\pnlvlblt\\pnf").Append(Font("Symbol")).Append("\\pnindent0{\\pntxtb\\'B7}}");
 					else
-						body.Append("{\\pntext ").Append(number).Append(".\\tab}{\\*\\pn\\pnlvlbody\\pndec\\pnstart").Append(list.Start).Append("\\pnindent0{\\pntxta.}}");
+						body.Append("{\\pntext ").Append(Escape(list.Number(number))).Append("\\tab}{\\*\\pn\\pnlvlbody\\pndec\\pnstart").Append(list.Start).Append("\\pnindent0{\\pntxta.}}");
 				}
 				// A space ends the last control word (after a group it would be text).
 				if (body[body.Length - 1] != '}')

@@ -101,7 +101,7 @@ namespace DevExpress.XtraRichEdit.API.Native
 		public NumberingList Add(int abstractNumberingListIndex) => this[abstractNumberingListIndex];
 	}
 
-	/// <summary>The page of a section (its size, in document units).</summary>
+	/// <summary>The page of a section (its size, in document units); kept as set, the control wraps the text at its own width.</summary>
 	public class SectionPage
 	{
 		public float Width { get; set; } = 2550;
