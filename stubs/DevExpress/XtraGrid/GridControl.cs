@@ -194,6 +194,11 @@ namespace DevExpress.XtraGrid
         protected override void OnCellPainting(DataGridViewCellPaintingEventArgs e)
         {
             base.OnCellPainting(e);
+            if (!e.Handled && mainView is ColumnView headerView && e.RowIndex == -1 && e.ColumnIndex >= 0)
+            {
+                headerView.OnHeaderPainting(e);
+            }
+
             if (!e.Handled && mainView is ColumnView view && e.RowIndex >= 0 && e.ColumnIndex >= 0)
             {
                 view.OnCellPainting(e);
@@ -252,11 +257,23 @@ namespace DevExpress.XtraGrid
             mainView?.RaiseMouseMove(DevExpress.Utils.DXMouseEventArgs.GetMouseArgs(e));
         }
 
+        /// <summary>The view's MouseUp handlers run first; one that sets Handled keeps a header click from sorting.</summary>
         protected override void OnMouseUp(MouseEventArgs e)
         {
-            base.OnMouseUp(e);
-            mainView?.RaiseMouseUp(DevExpress.Utils.DXMouseEventArgs.GetMouseArgs(e));
+            var args = DevExpress.Utils.DXMouseEventArgs.GetMouseArgs(e);
+            mainView?.RaiseMouseUp(args);
+            MouseUpHandled = args.Handled;
+            try
+            {
+                base.OnMouseUp(e);
+            }
+            finally
+            {
+                MouseUpHandled = false;
+            }
         }
+
+        internal bool MouseUpHandled { get; private set; }
 
         protected override void OnDoubleClick(EventArgs e)
         {

@@ -438,6 +438,29 @@ namespace DevExpress.XtraGrid.Views.Base
         {
         }
 
+        /// <summary>
+        /// Width of the filter button at the right of the header of a filterable column whose filter
+        /// popup mode is set (the list views set it for the columns they filter themselves).
+        /// </summary>
+        internal const int FilterButtonWidth = 16;
+
+        internal bool HasFilterButton(GridColumn column) => column != null && column.OptionsFilter.AllowFilter && column.OptionsFilter.FilterPopupMode != FilterPopupMode.Default;
+
+        /// <summary>Draws the filter button (a small triangle) into the header of a column that has one.</summary>
+        internal virtual void OnHeaderPainting(DataGridViewCellPaintingEventArgs e)
+        {
+            if (!HasFilterButton(GridControl.Columns[e.ColumnIndex].Tag as GridColumn))
+            {
+                return;
+            }
+
+            e.Paint(e.ClipBounds, DataGridViewPaintParts.All);
+            var x = e.CellBounds.Right - FilterButtonWidth + 4;
+            var y = e.CellBounds.Top + e.CellBounds.Height / 2 - 2;
+            e.Graphics.FillPolygon(System.Drawing.Brushes.DimGray, new[] { new System.Drawing.Point(x, y), new System.Drawing.Point(x + 8, y), new System.Drawing.Point(x + 4, y + 5) });
+            e.Handled = true;
+        }
+
         internal virtual void OnRowPostPaint(DataGridViewRowPostPaintEventArgs e)
         {
         }
@@ -455,7 +478,8 @@ namespace DevExpress.XtraGrid.Views.Base
         /// <summary>A click on a column header sorts by that column alone, or turns its order round.</summary>
         internal virtual void OnColumnHeaderMouseClick(DataGridViewCellMouseEventArgs e)
         {
-            if (e.Button != MouseButtons.Left || !(GridControl.Columns[e.ColumnIndex].Tag is GridColumn column) || column.OptionsColumn.AllowSort == Utils.DefaultBoolean.False)
+            if (e.Button != MouseButtons.Left || GridControl.MouseUpHandled || !(GridControl.Columns[e.ColumnIndex].Tag is GridColumn column) || column.OptionsColumn.AllowSort == Utils.DefaultBoolean.False
+                || (HasFilterButton(column) && e.X >= GridControl.Columns[e.ColumnIndex].Width - FilterButtonWidth))
             {
                 return;
             }

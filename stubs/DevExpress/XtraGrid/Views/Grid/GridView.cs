@@ -58,7 +58,10 @@ namespace DevExpress.XtraGrid.Views.Grid
             var hit = GridControl.HitTest(point.X, point.Y);
             info.Column = hit.ColumnIndex >= 0 ? GridControl.Columns[hit.ColumnIndex].Tag as GridColumn : null;
             info.RowHandle = hit.RowIndex >= 0 ? hit.RowIndex : InvalidRowHandle;
-            info.HitTest = hit.Type == DataGridViewHitTestType.ColumnHeader ? GridHitTest.Column
+            var onFilterButton = hit.Type == DataGridViewHitTestType.ColumnHeader && HasFilterButton(info.Column)
+                && point.X >= GridControl.GetColumnDisplayRectangle(hit.ColumnIndex, false).Right - FilterButtonWidth;
+            info.HitTest = onFilterButton ? GridHitTest.ColumnFilterButton
+                : hit.Type == DataGridViewHitTestType.ColumnHeader ? GridHitTest.Column
                 : hit.Type == DataGridViewHitTestType.Cell ? GridHitTest.RowCell
                 : hit.Type == DataGridViewHitTestType.None ? GridHitTest.EmptyRow : GridHitTest.None;
             return info;
