@@ -41,12 +41,6 @@ namespace DevExpress.XtraEditors
             }
         }
 
-        public CriteriaOperator FilterCriteria
-        {
-            get => CriteriaOperator.TryParse(FilterString);
-            set => FilterString = value?.ToString() ?? string.Empty;
-        }
-
         private void RefreshColumns()
         {
             columns.Items.Clear();

@@ -52,8 +52,6 @@ namespace DevExpress.XtraEditors
             }
         }
 
-        public object GetSelectedDataRow() => SelectedItem;
-
         protected override void OnHandleCreated(EventArgs e)
         {
             base.OnHandleCreated(e);

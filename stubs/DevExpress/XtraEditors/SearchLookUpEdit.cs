@@ -87,7 +87,7 @@ namespace DevExpress.XtraEditors
             }
         }
 
-        public void ClosePopup()
+        private void ClosePopup()
         {
             popupForm?.Hide();
         }

@@ -234,11 +234,7 @@ namespace DevExpress.XtraTreeList
 
         public TreeListNode FindNodeByFieldValue(string fieldName, object value) => AllNodes().FirstOrDefault(n => Equals(n.GetValue(fieldName), value) || (value != null && Equals(Convert.ToString(n.GetValue(fieldName)), Convert.ToString(value))));
 
-        public TreeListNode FindNodeByKeyID(object keyId) => FindNodeByFieldValue(KeyFieldName, keyId);
-
         public new TreeListNode GetNodeAt(Point point) => (base.GetNodeAt(point)?.Tag) as TreeListNode;
-
-        public TreeListNode GetNodeAt(int x, int y) => GetNodeAt(new Point(x, y));
 
         public TreeListHitInfo CalcHitInfo(Point point)
         {
@@ -258,14 +254,6 @@ namespace DevExpress.XtraTreeList
             if (node != null && !Selection.Contains(node))
             {
                 Selection.AddItem(node);
-                OnSelectionChanged();
-            }
-        }
-
-        public void UnselectNode(TreeListNode node)
-        {
-            if (node != null && Selection.Remove(node))
-            {
                 OnSelectionChanged();
             }
         }

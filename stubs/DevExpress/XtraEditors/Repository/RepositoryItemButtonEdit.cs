@@ -21,7 +21,7 @@ namespace DevExpress.XtraEditors.Repository
         public DefaultBoolean AllowHtmlDraw { get; set; } = DefaultBoolean.Default;
 
         /// <summary>Raises ButtonClick (and the button's Click) for a click on the button.</summary>
-        public void PerformButtonClick(object editor, EditorButton button)
+        internal void PerformButtonClick(object editor, EditorButton button)
         {
             button.PerformClick();
             ButtonClick?.Invoke(editor, new ButtonPressedEventArgs(button));

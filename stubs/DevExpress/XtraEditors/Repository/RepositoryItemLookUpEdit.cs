@@ -39,12 +39,12 @@ namespace DevExpress.XtraEditors.Repository
         }
 
         /// <summary>The row of DataSource whose ValueMember field equals the value, or null.</summary>
-        public object GetDataSourceRowByKeyValue(object keyValue)
+        private object GetDataSourceRowByKeyValue(object keyValue)
         {
             return Rows().FirstOrDefault(r => Equals(Field(r, ValueMember), keyValue) || (keyValue != null && Equals(Convert.ToString(Field(r, ValueMember)), Convert.ToString(keyValue))));
         }
 
-        public object GetDisplayValueByKeyValue(object keyValue)
+        private object GetDisplayValueByKeyValue(object keyValue)
         {
             var row = GetDataSourceRowByKeyValue(keyValue);
             return row == null ? null : Field(row, DisplayMember);

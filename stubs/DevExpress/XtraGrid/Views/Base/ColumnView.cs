@@ -54,7 +54,6 @@ namespace DevExpress.XtraGrid.Views.Base
         public event SelectionChangedEventHandler SelectionChanged;
         public event SelectionChangingEventHandler SelectionChanging;
         public event EventHandler StartSorting;
-        public event EventHandler EndSorting;
         public event EventHandler ColumnFilterChanged;
         public event EventHandler DataSourceChanged;
         public event EventHandler TopRowChanged;
@@ -88,7 +87,8 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public GridColumn FocusedColumn { get; set; }
 
-        public string ActiveFilterString
+        /// <summary>The filter in the criteria language (a restored layout brings it back).</summary>
+        internal string ActiveFilterString
         {
             get => activeFilterString;
             set
@@ -97,12 +97,6 @@ namespace DevExpress.XtraGrid.Views.Base
                 ColumnFilterChanged?.Invoke(this, EventArgs.Empty);
                 RefreshData();
             }
-        }
-
-        public CriteriaOperator ActiveFilterCriteria
-        {
-            get => CriteriaOperator.TryParse(activeFilterString);
-            set => ActiveFilterString = value == null ? string.Empty : value.ToString();
         }
 
         /// <summary>Rows are shown only when a visible column's text contains this text (any case).</summary>
@@ -140,7 +134,7 @@ namespace DevExpress.XtraGrid.Views.Base
             }
         }
 
-        public bool IsValidRowHandle(int rowHandle) => rowHandle >= 0 && rowHandle < rows.Count;
+        internal bool IsValidRowHandle(int rowHandle) => rowHandle >= 0 && rowHandle < rows.Count;
 
         public object GetRow(int rowHandle) => IsValidRowHandle(rowHandle) ? source[rows[rowHandle]] : null;
 
@@ -149,8 +143,6 @@ namespace DevExpress.XtraGrid.Views.Base
         public object GetFocusedRow() => GetRow(focusedRowHandle);
 
         public object FocusedRowObject => GetFocusedRow();
-
-        public DataRow GetFocusedDataRow() => GetDataRow(focusedRowHandle);
 
         /// <summary>The row's index in the data source, or -1.</summary>
         public int GetDataSourceRowIndex(int rowHandle) => IsValidRowHandle(rowHandle) ? rows[rowHandle] : -1;
@@ -178,10 +170,6 @@ namespace DevExpress.XtraGrid.Views.Base
         }
 
         public object GetRowCellValue(int rowHandle, GridColumn column) => IsValidRowHandle(rowHandle) ? GetListSourceValue(rows[rowHandle], column) : null;
-
-        public object GetRowCellValue(int rowHandle, string fieldName) => GetRowCellValue(rowHandle, Columns.ColumnByFieldName(fieldName) ?? new GridColumn { FieldName = fieldName });
-
-        public object GetFocusedRowCellValue(GridColumn column) => GetRowCellValue(focusedRowHandle, column);
 
         public string GetRowCellDisplayText(int rowHandle, GridColumn column)
         {
@@ -214,14 +202,6 @@ namespace DevExpress.XtraGrid.Views.Base
             if (GridControl != null && IsValidRowHandle(rowHandle))
             {
                 ChangeSelection(() => GridControl.Rows[rowHandle].Selected = true, CollectionChangeAction.Add, rowHandle);
-            }
-        }
-
-        public void UnselectRow(int rowHandle)
-        {
-            if (GridControl != null && IsValidRowHandle(rowHandle))
-            {
-                ChangeSelection(() => GridControl.Rows[rowHandle].Selected = false, CollectionChangeAction.Remove, rowHandle);
             }
         }
 
@@ -286,7 +266,7 @@ namespace DevExpress.XtraGrid.Views.Base
             GridControl?.EndEdit();
         }
 
-        public void ClearSorting()
+        internal void ClearSorting()
         {
             foreach (var column in Columns)
             {
@@ -402,7 +382,7 @@ namespace DevExpress.XtraGrid.Views.Base
         protected internal virtual GridColumn CreateColumn() => new GridColumn();
 
         /// <summary>One visible column per property of the rows.</summary>
-        public void PopulateColumns()
+        internal void PopulateColumns()
         {
             foreach (PropertyDescriptor property in properties)
             {
@@ -637,7 +617,6 @@ namespace DevExpress.XtraGrid.Views.Base
             })).ToList();
             rows.Clear();
             rows.AddRange(ordered);
-            EndSorting?.Invoke(this, EventArgs.Empty);
         }
 
         private static int CompareValues(object x, object y)

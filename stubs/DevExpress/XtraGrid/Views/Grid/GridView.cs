@@ -84,16 +84,6 @@ namespace DevExpress.XtraGrid.Views.Grid
             return info;
         }
 
-        /// <summary>Raises ShowFilterPopupListBox for the column and returns the values left to choose from.</summary>
-        public ComboBox ShowFilterPopup(GridColumn column)
-        {
-            var combo = new ComboBox();
-            var values = Enumerable.Range(0, RowCount).Select(h => GetRowCellDisplayText(h, column)).Distinct().OrderBy(v => v).ToArray();
-            combo.Items.AddRange(values);
-            ShowFilterPopupListBox?.Invoke(this, new FilterPopupListBoxEventArgs(column, combo));
-            return combo;
-        }
-
         internal override void OnCellMouseClick(DataGridViewCellMouseEventArgs e)
         {
             var column = e.ColumnIndex >= 0 ? GridControl.Columns[e.ColumnIndex].Tag as GridColumn : null;

@@ -11,13 +11,5 @@ namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
         public GridColumn Column { get; set; }
 
         public int RowHandle { get; set; } = int.MinValue;
-
-        public bool InRow => RowHandle >= 0;
-
-        public bool InRowCell => HitTest == GridHitTest.RowCell;
-
-        public bool InColumn => HitTest == GridHitTest.Column;
-
-        public bool InColumnPanel => HitTest == GridHitTest.Column;
     }
 }
