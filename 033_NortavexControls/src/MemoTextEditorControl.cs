@@ -10,7 +10,7 @@ using System.Drawing;
 using System.IO;
 using System.Windows.Forms;
 using Nortavex.DocumentServer;
-using FormattedTextConverter = Nortavex.DocumentServer.FormattedTextConverter;
+using FormattedTextConverter = Nortavex.Controls.FormattedTextConverter;
 
 namespace Nortavex.Controls
 {
@@ -170,8 +170,8 @@ namespace Nortavex.Controls
 				TextEditor.Properties.WordWrap = true;
 				TextEditor.Properties.ScrollBars = System.Windows.Forms.ScrollBars.Vertical;
 				TextEditor.Properties.ContextMenu = null;
-				TextEditor.Properties.Appearance.BackColor = Skin.ControlSkin.get_SpecialControlColor(OblaTec.BW2Browser.Skin.ControlState.Normal, Container.Backcolor);
-				TextEditor.Properties.AppearanceReadOnly.BackColor = Skin.ControlSkin.get_SpecialControlColor(OblaTec.BW2Browser.Skin.ControlState.ReadOnly, Container.Backcolor);
+				TextEditor.Properties.Appearance.BackColor = Skin.ControlSkin[OblaTec.BW2Browser.Skin.ControlState.Normal, Container.Backcolor];
+				TextEditor.Properties.AppearanceReadOnly.BackColor = Skin.ControlSkin[OblaTec.BW2Browser.Skin.ControlState.ROnly, Container.Backcolor];
 				TextEditor.LookAndFeel.SetFlatStyle();
 
 				ContextMenu m_ContextMenu = new ContextMenu();

@@ -10,11 +10,9 @@ using DevExpress.XtraLayout;
 using DevExpress.XtraLayout.Utils;
 using DevExpress.XtraGrid.Views.Tile;
 using Nortavex.Controls.Helpers;
-using DevExpress.XtraGrid.Views.Tile.ViewInfo;
 using System.Reflection;
 using DevExpress.XtraBars.Navigation;
 using DevExpress.XtraEditors.Controls;
-using DevExpress.XtraGrid.Views.Tile.Drawing;
 using System.Collections;
 using OblaTec.BW2Browser;
 using Nortavex.BW2Client.Extensions;
@@ -64,7 +62,7 @@ namespace Nortavex.Controls.Explorer
 
             // Takes the first open ExplorerForm; GetFormLocation and OnEditValueChanged
             // dereference mainForm, so one must be open.
-            foreach (var form in Application.OpenForms)
+            foreach (var form in System.Windows.Forms.Application.OpenForms)
             {
                 if (form is ExplorerForm explorerForm)
                 {

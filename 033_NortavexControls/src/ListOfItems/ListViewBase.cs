@@ -7,7 +7,6 @@ using OblaTec.BW2Browser.Skin;
 
 using DevExpress.Data;
 using DevExpress.Utils;
-using DevExpress.XtraEditors.Container;
 using DevExpress.XtraGrid;
 using DevExpress.XtraGrid.Columns;
 using DevExpress.XtraGrid.Views.Base;
@@ -32,6 +31,29 @@ namespace Nortavex.Controls.ListOfItems
         public ListViewBase(IViewStyleManager<TView> viewStyleManager)
         {
             ViewStyleManager = viewStyleManager;
+        }
+
+        /// <summary>
+        /// The grid control, created on first use with a view of type TView: the style manager
+        /// styles the view, the init action given to Init adds its columns, then InitView runs.
+        /// </summary>
+        public virtual Control Control
+        {
+            get
+            {
+                if (IsControlInitialized)
+                {
+                    return control;
+                }
+
+                control = new GridControl();
+                View = (TView)Activator.CreateInstance(typeof(TView), control);
+                control.MainView = View;
+                ViewStyleManager.ApplyStyle(View);
+                initAction?.Invoke();
+                InitView();
+                return control;
+            }
         }
 
         public virtual void Init(ISkin skin, Color backColor, Action initAction)

@@ -2,11 +2,10 @@ namespace Nortavex.Controls.Style
 {
     using System.Drawing;
 
-    using DevExpress.XtraEditors.Container;
 
     using OblaTec.BW2Browser.Skin;
 
-    internal interface IViewStyleManager<in TView>
+    public interface IViewStyleManager<in TView>
     {
         #region Public Methods and Operators
 

@@ -10,14 +10,11 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
-using DevExpress.Utils.Extensions;
 using DevExpress.XtraEditors;
 using DevExpress.XtraEditors.Behaviors;
-using DevExpress.XtraEditors.Customization.Controls;
 using DevExpress.XtraGrid.Columns;
 using DevExpress.XtraGrid.Views.Base;
 using DevExpress.XtraGrid.Views.WinExplorer;
-using DevExpress.XtraGrid.Views.WinExplorer.ViewInfo;
 using Microsoft.VisualBasic;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.BW2Client.Extensions.Grid;
@@ -25,8 +22,6 @@ using Nortavex.BW2Client.Extensions.MenuActions;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.MenuActions.MenuItem;
 using Nortavex.ObjectModel;
-using Container = Nortavex.Controls.Explorer.Container;
-using DocumentExplorerViewInfo = Nortavex.Controls.CRM.Documents.ItemInfo.DocumentExplorerViewInfo;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 using ToolBar = OblaTec.BW2Browser.Controls.ToolBar;
 
@@ -93,7 +88,7 @@ namespace Nortavex.Controls.CRM.Documents
             var docWizard = menuItem.Add("DocumentWizard", "DocumentWizard", "documentwizard",
                 "DocumentWizard");
 
-            docWizard.set_CustomData("RibbonProperties", "group=New;groupText=New");
+            docWizard["RibbonProperties"] = "group=New;groupText=New";
             
             docWizard.OnClick += async (s, e) =>
             {
@@ -102,60 +97,60 @@ namespace Nortavex.Controls.CRM.Documents
             };
 
             var deleteItem = menuItem.Add("DeleteItem", "GridDeleteItem", "Delete", "TTTGridDeleteItem");
-            deleteItem.set_CustomData("RibbonProperties", "group=Delete;groupText=Delete");
+            deleteItem["RibbonProperties"] = "group=Delete;groupText=Delete";
             deleteItem.OnClick += async (s, e) =>
             {
                 await context.ExecuteAsInteractiveAsync(async i => { await info.documentExplorerViewController.DeleteItem(i); });
             };
 
-            var smallMenuItem = menuItem.Add("Small", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var smallMenuItem = menuItem.Add("Small", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_Small", "Style_Small", "Small");
-            smallMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            smallMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             smallMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Small;
             smallMenuItem.OnClick += (s, e) =>
             {
                 ChangeViewStyle(WinExplorerViewStylesEnum.Small);
             };
 
-            var mediumMenuItem = menuItem.Add("Medium", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var mediumMenuItem = menuItem.Add("Medium", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_Regular", "Style_Regular", "Medium");
-            mediumMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            mediumMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             mediumMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Medium;
             mediumMenuItem.OnClick += (s, e) =>
             {
                 ChangeViewStyle(WinExplorerViewStylesEnum.Medium);
             };
 
-            var largeMenuItem = menuItem.Add("Large", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var largeMenuItem = menuItem.Add("Large", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_Large", "Style_Large", "Large");
-            largeMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            largeMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             largeMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Large;
             largeMenuItem.OnClick += (s, e) =>
             {
                 ChangeViewStyle(WinExplorerViewStylesEnum.Large);
             };
 
-            var extraLargeMenuItem = menuItem.Add("ExtraLarge", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var extraLargeMenuItem = menuItem.Add("ExtraLarge", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_ExtraLarge", "Style_ExtraLarge", "ExtraLarge");
-            extraLargeMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            extraLargeMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             extraLargeMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.ExtraLarge;
             extraLargeMenuItem.OnClick += (s, e) =>
             {
                 ChangeViewStyle(WinExplorerViewStylesEnum.ExtraLarge);
             };
 
-            var listMenuItem = menuItem.Add("List", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var listMenuItem = menuItem.Add("List", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_List", "Style_List", "List");
-            listMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            listMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             listMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.List;
             listMenuItem.OnClick += (s, e) =>
             {
                 ChangeViewStyle(WinExplorerViewStylesEnum.List);
             };
 
-            var tilesMenuItem = menuItem.Add("Tiles", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.RadioButton, false,
+            var tilesMenuItem = menuItem.Add("Tiles", OblaTec.BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.CheckBox, false,
                 "Style_Tiles", "Style_Tiles", "Tiles");
-            tilesMenuItem.set_CustomData("RibbonProperties", $"group=styleMode;groupText={StylesRibbonGroupText}");
+            tilesMenuItem["RibbonProperties"] = $"group=styleMode;groupText={StylesRibbonGroupText}";
             tilesMenuItem.Checked = documentExplorerSettings.ViewStyle == WinExplorerViewStylesEnum.Tiles;
             tilesMenuItem.OnClick += (s, e) =>
             {
@@ -181,7 +176,7 @@ namespace Nortavex.Controls.CRM.Documents
                     {
                         menuItem.Add("NewItem", businessObjectInfo.CurrentCaption, businessObjectInfo.PictureKey, businessObjectInfo.CurrentCaption);
                     }
-                    return new[] { menuItem["NewItem"] };
+                    return new[] { menuItem.get_Item("NewItem") };
                 }
             }
             else if (bo is BusinessObjectGroupInfo)
@@ -190,7 +185,7 @@ namespace Nortavex.Controls.CRM.Documents
                 // and captions are re-evaluated every time the toolbar is configured.
                 if (menuItem.get_KeyExists("InternalItems"))
                 {
-                    menuItem["InternalItems"].Remove();
+                    menuItem.get_Item("InternalItems").Remove();
                 }
                 var temporaryMenu = menuItem.Add("InternalItems", string.Empty);
                 // MembersGUID is split on commas, and each member's business object info is
@@ -297,14 +292,14 @@ namespace Nortavex.Controls.CRM.Documents
 
                 // Keys with no matching menu item in the host menu are skipped, so items that were
                 // never created do not yield null entries.
-                menuItems.AddRange(menuKeys.Where(menuKey => hostControl.MenuItem[menuKey] != null)
-                    .Select(menuKey => hostControl.MenuItem[menuKey]));
+                menuItems.AddRange(menuKeys.Where(menuKey => hostControl.MenuItem.get_Item(menuKey) != null)
+                    .Select(menuKey => hostControl.MenuItem.get_Item(menuKey)));
 
                 return menuItems;
             }
 
-            menuItems.AddRange(GetSupportedMenuKeys().Where(menuKey => hostControl.MenuItem[menuKey] != null && menuKey != "ObjectActions")
-                .Select(menuKey => hostControl.MenuItem[menuKey]));
+            menuItems.AddRange(GetSupportedMenuKeys().Where(menuKey => hostControl.MenuItem.get_Item(menuKey) != null && menuKey != "ObjectActions")
+                .Select(menuKey => hostControl.MenuItem.get_Item(menuKey)));
 
             return menuItems;
         }
@@ -694,7 +689,7 @@ namespace Nortavex.Controls.CRM.Documents
                         {
                             return;
                         }
-                        viewList.Remove(p => p.ItemId.Id.Equals(dataRowKey));
+                        viewList.RemoveAll(p => p.ItemId.Id.Equals(dataRowKey));
                     }
                     finally
                     {
@@ -809,7 +804,7 @@ namespace Nortavex.Controls.CRM.Documents
 
         private async void SearchTextControl_PropertyChanged(MenuItem sender, string PropertyName)
         {
-            if (PropertyName == nameof(MenuItem.Text))
+            if (PropertyName == nameof(InputMenuItem.Text))
             {
                 // Any change to the search text clears the selected item and folder, then reloads.
                 // The search therefore runs across all folders, not within the current one.
@@ -1072,7 +1067,7 @@ namespace Nortavex.Controls.CRM.Documents
 
         private void FillMenuStripByMenuItems(ContextMenuStrip documentMenuStrip, MenuItem menus, Dictionary<string, Image> imgDic)
         {
-            foreach (var menuItem in menus["ObjectActions"].GetChildren())
+            foreach (var menuItem in menus.get_Item("ObjectActions").GetChildren())
             {
                 if (!string.IsNullOrEmpty(menuItem.CurrentCaption))
                 {

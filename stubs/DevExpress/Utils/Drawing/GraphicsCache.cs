@@ -17,5 +17,50 @@ namespace DevExpress.Utils.Drawing
         {
             Graphics.FillRectangle(brush, rectangle);
         }
+
+        /// <summary>A pen of the colour, kept for the life of the cache's graphics.</summary>
+        public Pen GetPen(Color color)
+        {
+            return new Pen(color);
+        }
+
+        public void FillRectangle(Color color, Rectangle rectangle)
+        {
+            using (var brush = new SolidBrush(color))
+            {
+                Graphics.FillRectangle(brush, rectangle);
+            }
+        }
+
+        public void DrawRectangle(Pen pen, Rectangle rectangle)
+        {
+            Graphics.DrawRectangle(pen, rectangle);
+        }
+
+        public void DrawLine(Pen pen, Point from, Point to)
+        {
+            Graphics.DrawLine(pen, from, to);
+        }
+
+        public void DrawString(string text, Font font, Brush brush, Rectangle bounds, StringFormat format)
+        {
+            Graphics.DrawString(text, font, brush, bounds, format);
+        }
+
+        /// <summary>The size the text takes in the font, wrapped at maxWidth.</summary>
+        public SizeF CalcTextSize(string text, Font font, StringFormat format, int maxWidth)
+        {
+            return Graphics.MeasureString(text, font, maxWidth, format);
+        }
+
+        public void DrawImage(Image image, Point location)
+        {
+            Graphics.DrawImage(image, location);
+        }
+
+        public void DrawImage(Image image, Rectangle bounds)
+        {
+            Graphics.DrawImage(image, bounds);
+        }
     }
 }

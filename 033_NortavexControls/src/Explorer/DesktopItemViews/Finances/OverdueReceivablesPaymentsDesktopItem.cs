@@ -332,7 +332,7 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Finances
         public Func<object, object> ReceivablesValueColDataFunc { get; set; }
         public Func<object, object> PayableValueColDataFunc { get; set; }
         public Font ColCaptionFont { get; set; }
-        public Padding ValueColumnsPaddings { get; set; }
+        public System.Windows.Forms.Padding ValueColumnsPaddings { get; set; }
         public Image OpenPayableIcon { get; set; }
         public Image OpenReceivablesIcon { get; set; }
         public Action<OverdueReceivablesPaymentsSettingsInfo> SaveWidgetSettingsAction { get; set; }
