@@ -18,10 +18,10 @@ namespace Nortavex.Business.EmailAccountInfos
         {
             // Built lazily, so the registry value is read only on first use.
             this.LazySalutation = new Lazy<EmailLayoutPlaceholder>(() => new EmailLayoutPlaceholder("<salutation>",
-                Constants.Activities.Registry.SalutationPlaceholder.Value, FormattedTextConverter.FormattingOptions.AlignCenter, "salutation"));
+                Constants.Activities.Registry.SalutationPlaceholder.Value, FormattedTextConverter.FormattingOptions.MatchDestinationFormatting, "salutation"));
 
-            this.Signature = new EmailLayoutPlaceholder("<signature>", " ", FormattedTextConverter.FormattingOptions.Normal, "signature");
-            this.OriginalContent = new EmailLayoutPlaceholder("<original content>", " ", FormattedTextConverter.FormattingOptions.Normal, "originalcontent");
+            this.Signature = new EmailLayoutPlaceholder("<signature>", " ", FormattedTextConverter.FormattingOptions.KeepSourceFormatting, "signature");
+            this.OriginalContent = new EmailLayoutPlaceholder("<original content>", " ", FormattedTextConverter.FormattingOptions.KeepSourceFormatting, "originalcontent");
         }
 
         public static EmailLayoutPlaceholders Instance

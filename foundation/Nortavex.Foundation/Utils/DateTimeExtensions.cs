@@ -7,14 +7,6 @@ namespace Nortavex.Utils
     /// </summary>
     public static class DateTimeExtensions
     {
-        /// <summary>
-        /// The value has no time of day (it is midnight).
-        /// </summary>
-        public static bool IsDateOnly(this DateTime date)
-        {
-            return date.TimeOfDay == TimeSpan.Zero;
-        }
-
         public static DateTime FirstDayOfMonth(this DateTime date)
         {
             return new DateTime(date.Year, date.Month, 1);
