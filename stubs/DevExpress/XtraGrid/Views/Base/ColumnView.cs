@@ -418,13 +418,17 @@ namespace DevExpress.XtraGrid.Views.Base
         {
         }
 
-        /// <summary>
-        /// Width of the filter button at the right of the header of a filterable column whose filter
-        /// popup mode is set (the list views set it for the columns they filter themselves).
-        /// </summary>
+        /// <summary>Width of the filter button at the right of the header of a filterable column bound to a field.</summary>
         internal const int FilterButtonWidth = 16;
 
-        internal bool HasFilterButton(GridColumn column) => column != null && column.OptionsFilter.AllowFilter && column.OptionsFilter.FilterPopupMode != FilterPopupMode.Default;
+        internal bool HasFilterButton(GridColumn column) => column != null && column.OptionsFilter.AllowFilter && column.UnboundType == UnboundColumnType.Bound
+            && properties.Find(column.FieldName ?? string.Empty, false) != null;
+
+        /// <summary>The distinct values of the column's field in all rows of the data source.</summary>
+        internal IEnumerable<object> GetColumnValues(GridColumn column)
+        {
+            return Enumerable.Range(0, source.Count).Select(i => GetListSourceValue(i, column)).Where(v => v != null && v != DBNull.Value).Distinct();
+        }
 
         /// <summary>Draws the filter button (a small triangle) into the header of a column that has one.</summary>
         internal virtual void OnHeaderPainting(DataGridViewCellPaintingEventArgs e)

@@ -99,6 +99,45 @@ namespace DevExpress.XtraGrid.Views.Grid
             }
         }
 
+        /// <summary>A click on a header's filter button opens the column's value list instead of sorting.</summary>
+        internal override void OnColumnHeaderMouseClick(DataGridViewCellMouseEventArgs e)
+        {
+            var column = GridControl.Columns[e.ColumnIndex].Tag as GridColumn;
+            if (e.Button == MouseButtons.Left && !GridControl.MouseUpHandled && HasFilterButton(column) && e.X >= GridControl.Columns[e.ColumnIndex].Width - FilterButtonWidth)
+            {
+                ShowFilterList(column, e.ColumnIndex);
+                return;
+            }
+
+            base.OnColumnHeaderMouseClick(e);
+        }
+
+        /// <summary>
+        /// Shows the column's values as the ShowFilterPopupListBox handlers leave them (none: no
+        /// list); choosing one filters the rows to it in the criteria language, "(All)" clears it.
+        /// </summary>
+        private void ShowFilterList(GridColumn column, int gridColumnIndex)
+        {
+            var combo = new ComboBox();
+            combo.Items.AddRange(GetColumnValues(column).Select(v => (object)Convert.ToString(v, System.Globalization.CultureInfo.InvariantCulture)).Distinct().OrderBy(v => v).ToArray());
+            ShowFilterPopupListBox?.Invoke(this, new FilterPopupListBoxEventArgs(column, combo));
+            if (combo.Items.Count == 0)
+            {
+                return;
+            }
+
+            var menu = new ContextMenuStrip();
+            menu.Items.Add("(All)", null, (s, a) => ActiveFilterString = string.Empty);
+            foreach (var item in combo.Items)
+            {
+                var text = Convert.ToString(item);
+                menu.Items.Add(text, null, (s, a) => ActiveFilterString = "[" + column.FieldName + "] = '" + text.Replace("'", "''") + "'");
+            }
+
+            var bounds = GridControl.GetColumnDisplayRectangle(gridColumnIndex, false);
+            menu.Show(GridControl, new Point(bounds.Right - FilterButtonWidth, GridControl.ColumnHeadersHeight));
+        }
+
         internal override void OnRowPrePaint(DataGridViewRowPrePaintEventArgs e)
         {
             var appearance = new AppearanceObject();
