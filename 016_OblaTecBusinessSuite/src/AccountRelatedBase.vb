@@ -134,7 +134,7 @@ Public Class AccountRelatedBase
             ' Adds one entry per cached campaign target status, keyed by its ID, under the
             ' existing "campaign" menu.
             For Each CampaignTargetStatusID In Portal.CurrentInstance.Cache.GetCachedIDs(Constants.Projects.Objects.CampaignTargetStatus.Guid)
-                Dim CampaignTargetStatusText As String = Portal.CurrentInstance.Cache.GetItemText(CampaignTargetStatusID, Constants.Languages.LanguagePlaceholders.Medium)
+                Dim CampaignTargetStatusText As String = Portal.CurrentInstance.Cache.GetItemText(CampaignTargetStatusID, "Medium")
                 sharedactions.AddSharedActionToMenu(sharedactions.MenuItem.Item("campaign"), CampaignTargetStatusID, CampaignTargetStatusText)
             Next
 

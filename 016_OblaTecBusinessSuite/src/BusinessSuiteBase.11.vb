@@ -213,7 +213,7 @@ Partial Public Class BusinessSuiteBase
                     Finally
                         Application.EndHourglass()
                         'Close progress bar
-                        SetProgress()
+                        SetProgress("")
                     End Try
                 End If
             End If

@@ -222,7 +222,7 @@ Partial Public Class BusinessSuiteBase
                 m_icThumbnails.Name = "ImageControlThumbnails"
 
                 'Assign a list of thumbnails retrieving the same data as the masterList
-                m_icThumbnails.SQLSelect = TG.SQLStatement
+                m_icThumbnails.SQLSelect = TG.GetCurrentSQLStatement()
                 ' The condition is never true, so the thumbnail list starts with no rows. It
                 ' reuses the grid's select but doesn't load data by itself.
                 m_icThumbnails.SQLWhere = "0=1"

@@ -53,7 +53,7 @@ Partial Public Class BusinessSuiteBase
                         ' moved to the first position.
                         If Not .Columns.Exists("DocumentLink_BOID") Then
                             Dim columnGuid = .Columns.AddAsPicture("DocumentLink_BOID", "PictureName", "table_columnheader_objecttype", "DocumentLink_BOID", False, "", False, False, True)
-                            .Columns.MoveToPos(0, .Columns.GetItemByGUID(columnGuid))
+                            .Columns.MoveToPos(0, columnGuid)
                         Else
                             .Columns.MoveToPos(0, .Columns.Item("DocumentLink_BOID"))
                         End If
@@ -247,7 +247,7 @@ Partial Public Class BusinessSuiteBase
                                                                                                                                                                      documentId)
 
                                 If documentDataProvider IsNot Nothing Then
-                                    documentDataProvider.ShowForm()
+                                    documentDataProvider.ShowForm(False)
                                 Else
                                     Dim documentItem As BusinessItem = grid.OpenItem(documentId, documentBoid, BusinessItem.OpenStyle.Normal)
                                     Try
@@ -557,7 +557,7 @@ Partial Public Class BusinessSuiteBase
     Public Sub AttachFiles()
         ' Attachments need a saved owner, so nothing is attached if saving is refused or fails.
         If EnsureObjectIsSaved() Then
-            MyBase.AddAttachment()
+            MyBase.AddAttachment(False)
         End If
     End Sub
 

@@ -107,7 +107,7 @@ Partial Public Class BusinessSuiteBase
             ' is only queued here and archiving happens when the job engine runs it. A new
             ' GUID key makes every call a separate job.
             parameters("DocumentIDs") = String.Join(",", documentIDs)
-            OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(DBScript:=dbs, JobType:="ArchiveDocuments", JobKey:=System.Guid.NewGuid.ToString, Parameters:=parameters)
+            OblaTec.BW2Browser.JobEngine.JobEngine.AddJobToDBScript(dbs:=dbs, jobcode:="ArchiveDocuments", extkey:=System.Guid.NewGuid.ToString, params:=parameters)
             dbs.Execute()
         End Using
     End Sub
@@ -182,7 +182,7 @@ Partial Public Class BusinessSuiteBase
 
         If Me.ID = 0 AndAlso Me.BusinessObject.IsInGroup("85099e76-655a-4a4a-bd35-56de3c5100e1") Then 'IsCommunicationParticipant
             Dim strResolverString As String = OblaTec.BW2Browser.BusinessObjects.ResolveID.GetResolverString(dbs, Me.GUID)
-            Me.Portal.User.SetPassword(password:=strResolverString, dbs:=dbs)
+            Me.Portal.User.SetPassword(UserID:=strResolverString, dbs:=dbs)
         End If
 
         MyBase.OnSaveInternal(dbs, propertyResolver)
@@ -448,7 +448,7 @@ AND {7} = {8}", firstRelationPropertyName, secondRelationPropertyName, tableinfo
         'Remove all relation objects.
         For Each row As Nortavex.BW2Client.Extensions.ITableRow In tr
             ' Each relation row is deleted by its own ID and BOID, one call per row.
-            Me.Portal.DeleteItem(ID:=row.AsInt64(tableinfo.IDColumn), BOInfo:=Me.Portal.ConfigurationInfo.BusinessObjectInfos(row.AsInt64(tableinfo.BOIDColumn)))
+            Me.Portal.DeleteItem(ID:=row.AsInt64(tableinfo.IDColumn), boi:=Me.Portal.ConfigurationInfo.BusinessObjectInfos(row.AsInt64(tableinfo.BOIDColumn)))
         Next
     End Sub
 

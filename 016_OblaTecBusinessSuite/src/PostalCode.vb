@@ -1,7 +1,7 @@
 Imports OblaTec.BW2Browser.Tools
 
 Imports Language = Nortavex.Business.Constants.Language
-Imports Address_City_Consts = Nortavex.Business.Constants.Address.City
+Imports Address_City_Consts = Nortavex.Business.Constants.Address
 Imports OblaTec.BW2Browser.BusinessObjects
 
 Public Class PostalCode

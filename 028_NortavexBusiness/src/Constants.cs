@@ -1958,5 +1958,25 @@ namespace Nortavex.Business
         {
             public const string Lookup_Language_Dimension_ID = "Lookup_Language_Dimension_ID";
         }
+
+        /// <summary>
+        /// Property names of the postal code lookup: its city (the lookup's value, the postal code
+        /// being its key).
+        /// </summary>
+        public static class Address
+        {
+            public const string City = "Lookup_Value";
+        }
+
+        /// <summary>
+        /// Browses (search rule sets) of items.
+        /// </summary>
+        public static class RuleSets
+        {
+            /// <summary>
+            /// The account search (accounts groups, accounts) that account properties browse with.
+            /// </summary>
+            public static readonly Info RuleSet_Account_SearchItem = new Info("995837f1-b13f-4010-aef1-85d6b56b8797");
+        }
     }
 }

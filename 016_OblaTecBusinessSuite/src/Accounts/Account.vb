@@ -558,7 +558,7 @@ Namespace Accounts
 				"FROM terpCampaignTargets " & vbCrLf &
 				"WHERE CampaignTarget_Active = 1" & vbCrLf &
 				"AND CampaignTarget_Account_ID IN (" & String.Join(", ", aci.RelatedItemIDRange) & ")" & vbCrLf &
-				"AND CampaignTarget_SubscriptionStatus IN (" & CInt(SubscriptionStatus.Pending) & ", " & CInt(SubscriptionStatus.Scheduled) & ")"  'pending-status (AK-205)
+				"AND CampaignTarget_SubscriptionStatus IN (" & CInt(Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetSubscriptionStatus.SubscriptionPending) & ", " & CInt(Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetSubscriptionStatus.Undefined) & ")"  'pending-status (AK-205)
 			Dim t = bo.Portal.GetTableNoCacheUpdate(q)
 			If t.RowCount > 0 Then
 

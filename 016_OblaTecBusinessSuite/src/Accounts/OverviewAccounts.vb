@@ -13,8 +13,8 @@ Namespace Accounts
             MyBase.OnCreate()
 
             ' Only administrators get the import command; other users never see the menu item.
-            If Portal.User.IsInRole(Core.AdministratorsRoleId) Then
-                Me.Menus.Add("ImportFromEShop", "ImportFromWebShop", "LogProductsShop", "").CustomData.Set(Of String)(RibbonMenuExtensions.RibbonPropertiesTag, "group=eshop;groupText=eShop")
+            If Portal.User.IsAdmin Then
+                Me.Menus.Add("ImportFromEShop", "ImportFromWebShop", "LogProductsShop", "").CustomData(RibbonMenuExtensions.RibbonPropertiesTag) = "group=eshop;groupText=eShop"
             End If
         End Sub
 

@@ -46,7 +46,8 @@ Namespace Activities
                 Return
             End If
             If Key = "CloseObservation" Then
-                Dim openedItems = Portal.OpenItems(DirectCast(Host.Control("TreeGridSearchResult"), TreeGrid).GetSelectedIDs())
+                Dim boids() As Long = Nothing
+                Dim openedItems = Portal.OpenItems(DirectCast(Host.Control("TreeGridSearchResult"), TreeGrid).GetSelectedIDs(boids), boids)
                 ' Save and close runs even if setting a property throws, so opened items are not
                 ' left open.
                 Try

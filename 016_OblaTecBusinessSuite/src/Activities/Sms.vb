@@ -248,7 +248,7 @@ Namespace Activities
                     Dim ti As New OblaTec.BW2Browser.Controls.TagInput
                     ' The tag shows the converted number, while "Email" keeps the text exactly as
                     ' typed. That raw text is what reaches Activity_To.
-                    ti.Text = m_phoneNumberConverter.Convert(ev.Text)
+                    ti.Text = m_phoneNumberConverter.Convert(ev.Text, True)
                     ti.CustomString("Email") = ev.Text
                     ti.IconKey = "ClbSMSDraft"
                     ' A separator goes between the matched tags and the typed-number tag only when

@@ -247,7 +247,7 @@ Public Class CaseBase
         info = New ServerEventInfo(ServerEventEnum.DeleteEvent, ItemID, BOI.ID, BOI.Portal.User.ID, Long.MaxValue, String.Empty, String.Empty)
         info.DataDictionary = GetItemAssignmentEventDetailsOnDelete(BOI.Portal, ItemID, BOI.ID)
 
-        BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, info)
+        BOI.Portal.PostServerEvent(DeleteInfo.AdditionalDBScript, info, ServerEventContext.TargetType.All)
 
     End Sub
 

@@ -1466,7 +1466,7 @@ AND WorkflowInstance_Status <> 2")
 
 			Private Shared Function GetStatusGuidFromBookmark(bookmark As BookmarkInfo) As List(Of String)
 				If bookmark Is Nothing Then Return New List(Of String)
-				Return New List(Of String)(bookmark.AdditionalInfo)
+				Return New List(Of String)(DirectCast(bookmark.AdditionalInfo, IEnumerable(Of String)))
 			End Function
 
 			Public ReadOnly Property StatusGuids As IEnumerable(Of String)

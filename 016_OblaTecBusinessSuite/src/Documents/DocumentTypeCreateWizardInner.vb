@@ -495,7 +495,7 @@ Namespace Documents
 
         Private Function CreateDocumentItem(fileName As String, fileExtension As String) As DocumentBase
             Dim di As DocumentBase = CType(Application.FileManager.AttachmentManager.CreateAttachmentItem(
-                        New AttachmentParent(New Nortavex.ObjectModel.ItemUniqueId(Properties("Runtime_Item_ID").ValueAsInt64)), False), DocumentBase)
+                        New AttachmentParent(New Nortavex.ObjectModel.ItemUniqueId(Properties("Runtime_Item_ID").ValueAsInt64)), False, Nothing), DocumentBase)
 
             di.Properties("Document_IsAttachment").Value = Properties("Runtime_CreateAsAttachment").Value
             di.Properties("Document_Personnel_ID").Value = Properties("Runtime_AssignedTo_Personnel_ID").Value

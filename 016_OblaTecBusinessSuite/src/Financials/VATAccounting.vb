@@ -233,7 +233,7 @@ Namespace Financials
 								' Collecting fills only the first half of the bar. With 40 of 80
 								' entries done it shows 0.25. 2R forces floating-point division,
 								' and the bar is set to 100 after Execute.
-								backgroundProcess.OnProgressChanged(New Nortavex.ProgressEventArgs(progress / total / 2R))
+								backgroundProcess.OnProgressChanged(New Nortavex.ProgressEventArgs(progress / total / 2R, String.Empty))
 							Next
 						Next
 						' Execute

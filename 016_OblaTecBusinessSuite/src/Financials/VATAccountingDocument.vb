@@ -15,7 +15,7 @@ Namespace Financials
 			If tblVATDeclarations.RowCount > 0 Then
 			    ' The question is asked through the calling item, or through the application's
 			    ' start item when there is none.
-			    Dim owner As IInteractive = If(DeleteInfo.GetCallingBusinessItem(), DeleteInfo.Portal.Application.StartItem)
+			    Dim owner As BusinessItem = If(DeleteInfo.GetCallingBusinessItem(), DeleteInfo.Portal.Application.StartItem)
 				If owner.Ask(Of OblaTec.BW2Browser.IInteractive)(OkCancelResult.Cancel, "VATAccountingWitheVATDeleteConfirmation", "Prime") <> OkCancelResult.OK Then
 					Throw New BW2CancelledByUserException
 				End If

@@ -2687,7 +2687,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
  FROM terpActivities WHERE Activity_AssignedTo_Personnel_ID=" & Portal.User.ID & " AND Activity_RecycleBin=0 AND Activity_DateReminder IS NOT NULL
  AND Activity_BOID IN (" & Portal.ConfigurationInfo.BusinessObjectGroupInfos("8544b007-0421-49f9-9944-8270b27ec42e").MembersID & ")
  ORDER BY Activity_DateReminder, Activity_DateStart, Activity_Subject"
-            Portal.AsyncGetTableProvider.GetTable(m_AsyncReminderLoader, ReminderSql)
+            Portal.AsyncGetTableProvider.GetTable(m_AsyncReminderLoader, ReminderSql, Nothing)
             m_ReminderNeedsRefresh = False
         End Sub
 

@@ -24,11 +24,11 @@ Public Class Reminder
             Dim OpenedCount As Integer = CType(Host.Control("TGReminders"), OblaTec.BW2Browser.Controls.TreeGrid).InnerTable.RowCount
             Select Case sender.Name
                 Case "ButtonDismiss"
-                    Dim DismissedCount As Long = 0
-                    ' GetSelectedIDs also fills the count, which is passed on to OpenItems with
-                    ' the IDs.
-                    Dim IDs() As Long = CType(Host.Control("TGReminders"), OblaTec.BW2Browser.Controls.TreeGrid).GetSelectedIDs(DismissedCount)
-                    Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(IDs, DismissedCount, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Application.ProgressBarProvider)
+                    Dim DismissedBOIDs() As Long = Nothing
+                    ' GetSelectedIDs also fills the object IDs, which are passed on to OpenItems
+                    ' with the IDs.
+                    Dim IDs() As Long = CType(Host.Control("TGReminders"), OblaTec.BW2Browser.Controls.TreeGrid).GetSelectedIDs(DismissedBOIDs)
+                    Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(IDs, DismissedBOIDs, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Application.ProgressBarProvider)
                     Dim i As Integer
                     For i = 0 To Items.GetUpperBound(0)
                         Items(i).Properties("Activity_DateReminder").Value = Nothing
@@ -80,9 +80,9 @@ Public Class Reminder
                     End If
                     Close()
                 Case "ButtonSnooze"
-                    Dim SnoozedCount As Long = 0
-                    Dim IDs() As Long = CType(Host.Control("TGReminders"), OblaTec.BW2Browser.Controls.TreeGrid).GetSelectedIDs(SnoozedCount)
-                    Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(IDs, SnoozedCount, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Application.ProgressBarProvider)
+                    Dim SnoozedBOIDs() As Long = Nothing
+                    Dim IDs() As Long = CType(Host.Control("TGReminders"), OblaTec.BW2Browser.Controls.TreeGrid).GetSelectedIDs(SnoozedBOIDs)
+                    Dim Items() As OblaTec.BW2Browser.BusinessObjects.BusinessItem = Portal.OpenItems(IDs, SnoozedBOIDs, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite, Application.ProgressBarProvider)
                     For i As Integer = 0 To Items.GetUpperBound(0)
                         ' Each opened item must implement IReminderActivityItem, or the cast
                         ' throws.
@@ -127,7 +127,7 @@ Public Class Reminder
                 iReminderRowIndex = innerTable.GetRowIndex(iID, 0)
                 If CBool(source.GetValue(iRowIndex, "Runtime_IsReminderOverdue")) = True Then
                     If iReminderRowIndex < 0 Then
-                        innerTable.Rows.Add()
+                        innerTable.Rows.Add(1)
                         iReminderRowIndex = innerTable.RowCount - 1
                     End If
                     ' VB Or evaluates both sides, so CopyRow runs even after an earlier row has

@@ -225,7 +225,7 @@ Namespace Personnels
 					"FROM terpCampaignTargets " & vbCrLf &
 					"WHERE CampaignTarget_Active = 1" & vbCrLf &
 					"AND CampaignTarget_Personnel_ID IN (" & String.Join(", ", aci.RelatedItemIDRange) & ")" & vbCrLf &
-					"AND CampaignTarget_SubscriptionStatus IN (" & Projects.Campaigns.CampaignTarget.SubscriptionStatusEnum.Interested & ", " & Projects.Campaigns.CampaignTarget.SubscriptionStatusEnum.Subscribed & ")"
+					"AND CampaignTarget_SubscriptionStatus IN (" & CInt(Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetSubscriptionStatus.SubscriptionPending) & ", " & CInt(Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetSubscriptionStatus.SubscriptionConfirmed) & ")"
 				Dim t = callingItem.Portal.GetTableNoCacheUpdate(sql)
 				' Only IDs with an active Interested or Subscribed target are named. Answering No,
 				' which is also the default, leaves every selected employee unchanged, not just

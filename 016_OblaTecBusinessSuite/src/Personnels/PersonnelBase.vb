@@ -416,7 +416,7 @@ Namespace Personnels
         Public Shared Sub OnAddActionsMenu(ByVal sharedactions As SharedActions, ByVal ItemID As Long, boi As Infos.BusinessObjectInfo)
             ' Entries are added only when the host menu provides a "propertychange" node.
             If sharedactions.MenuItem.KeyExists("propertychange") Then
-                Dim propertyChangeMenu As Tools.MenuItem = sharedactions.MenuItem("propertychange")
+                Dim propertyChangeMenu As Tools.MenuItem = sharedactions.MenuItem.Item("propertychange")
                 Dim propertyChangeActions() As PropertyChangeActionInfo =
                 {
                     New PropertyChangeActionInfo,
@@ -714,7 +714,7 @@ Namespace Personnels
                         Dim currentUserBoid = aci.RelatedItemBOIDRange(i)
 
                         dbs.AddSQL("DELETE FROM [dbo].[tbw2UserSettings] WHERE [UserSetting_User_ID] = " & currentUserId)
-                        Dim serverEvent = New ServerEventInfo(BW2Global.ServerEventEnum.UpdateEvent, currentUserId, currentUserBoid)
+                        Dim serverEvent = New ServerEventInfo(BW2Global.ServerEventEnum.UpdateEvent, currentUserId, currentUserBoid, aci.GetCallingBusinessItem(False).Portal.User.ID, Long.MaxValue, String.Empty, String.Empty)
                         serverEvent.DataDictionary.Add("ResetUserSettings", currentUserId.ToString())
                         aci.GetCallingBusinessItem(False).Portal.PostServerEvent(dbs, serverEvent, ServerEventContext.TargetType.All)
                     Else

@@ -1392,7 +1392,7 @@ WHERE
                 qhi.TooltipKey = qhi.CaptionKey
 
                 ' Without this permission the new action for this object type is hidden.
-                If Portal.User.HasPermission("a6da3100-5dee-4a52-b79b-8f25fe968d39") = False Then
+                If Portal.User.HasPermission("a6da3100-5dee-4a52-b79b-8f25fe968d39", Nortavex.ObjectModel.ItemPermission.Create) = False Then
                     ' If recipute does not have access to the object, do not shw the new action
                     qhi.Show = False
                 End If

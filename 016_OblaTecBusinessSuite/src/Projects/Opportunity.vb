@@ -87,7 +87,7 @@ Public Class Opportunity
             Dim taskId As Int64 = CLng(taskTable.GetValue(i, "ProjectTask_ID"))
             ' Each opportunity task is queued for conversion in the same script, so it commits
             ' with the project.
-            dbs.AddConvertTo(taskId, opportunityTaskInfo, projectTaskBoi, False)
+            dbs.AddConvertTo(taskId, opportunityTaskInfo, projectTaskBoi, False, False)
         Next
     End Sub
 

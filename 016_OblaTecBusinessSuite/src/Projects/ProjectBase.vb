@@ -1324,7 +1324,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 				If Not ctlProjectMembers.ToolBar.Exists("AddMembersTest") Then
 					' The disabled "AddMembersTest" cell marks that the buttons were added, so
 					' repeated queries do not add them again.
-					ctlProjectMembers.ToolBar.Add("AddMembersTest", 0)
+					ctlProjectMembers.ToolBar.Add("AddMembersTest", 0, "")
 					ctlProjectMembers.ToolBar.Item("AddMembersTest").Enabled = False
 					newItemMenu.Handled = True
 
@@ -1333,7 +1333,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 					Dim mnu() As MenuItem = Menus.Item("MemberNewChildren").GetChildren
 					For Each mnuNew As MenuItem In mnu
 						mnuNew.Enabled = enabled
-						ctlProjectMembers.ToolBar.AddAtPosition(mnuNew)
+						ctlProjectMembers.ToolBar.AddAtPosition(mnuNew, Array.IndexOf(mnu, mnuNew))
 					Next
 				End If
 			End If

@@ -1487,12 +1487,12 @@ Namespace Reports
             If offsetHanlder IsNot Nothing Then
                 AddHandler CType(doc.InnerDocument.Printer, PrintDocument).PrintPage, AddressOf offsetHanlder.ApplyOffset
                 Try
-                    wasPrinted = doc.Print(ShowPrintDialog, True)
+                    wasPrinted = doc.Print(ShowPrintDialog, True, True)
                 Finally
                     RemoveHandler CType(doc.InnerDocument.Printer, PrintDocument).PrintPage, AddressOf offsetHanlder.ApplyOffset
                 End Try
             Else
-                wasPrinted = doc.Print(ShowPrintDialog, True)
+                wasPrinted = doc.Print(ShowPrintDialog, True, True)
             End If
 
             ' handle cancelled report

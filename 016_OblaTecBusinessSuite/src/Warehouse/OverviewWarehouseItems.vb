@@ -21,10 +21,10 @@ Namespace Warehouse
             MyBase.OnCreate()
 
             Menus.Add("CreateGoodsIssue", "CreateGoodsIssue", "stockremove")
-            AddMenuItemController("CreateGoodsIssue", "TreeGridSearchResult")
+            AddMenuItemController("CreateGoodsIssue", "TreeGridSearchResult", "Custom", BusinessItem.MenuItemControllerType.ContextMenu)
 
             Menus.Add("DisassembleBomInstance", "DisassembleBomInstance", "LogProductsBOMSplit")
-            AddMenuItemController("DisassembleBomInstance", "TreeGridSearchResult")
+            AddMenuItemController("DisassembleBomInstance", "TreeGridSearchResult", "Custom", BusinessItem.MenuItemControllerType.ContextMenu)
         End Sub
 
         Protected Overrides Sub OnLayoutComplete()

@@ -58,7 +58,7 @@ Public Class XMLFile
     End Get
   End Property
 
-  Public ReadOnly Property GetElement(ByVal Name As String, ByVal Parent As String) As XmlElement
+  Public ReadOnly Property GetElement(ByVal Name As String, Optional ByVal Parent As String = "") As XmlElement
     Get
       If Parent = "" Then
         Return CType(m_ConfigDOM.GetElementsByTagName(Name).Item(0), XmlElement)

@@ -107,7 +107,7 @@ WHERE ProductVariant_ID = {ProductVariantId}"
 
     ' Single throws unless the variant yields exactly one row. The cache above is replaced only
     ' after this succeeds.
-    Dim LI = (From r In Me.GetTable(SQLQuery)
+    Dim LI = (From r In Nortavex.BW2Client.Extensions.DataTableProviderHelper.GetTableRows(Me.GetTable(SQLQuery))
               Let salesMinQty = CDec(r("ProductVariant_SalesQuantityMin"))
               Let purchaseMinQty = CDec(r("ProductVariant_PurchaseQuantityMin"))
               Select New ProductInfo With {

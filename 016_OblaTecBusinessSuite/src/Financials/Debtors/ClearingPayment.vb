@@ -110,7 +110,7 @@ Namespace Financials.Debtors
 				Dim add As String = CStr(Properties("Runtime_DebtorRelationGuid").Value)
 				Dim tbl As Table = GetTable(ReplaceSQL("[{SQLTemplate.SalesDocuments.SelectSalesDocumentsStandard}] WHERE [{SQLTemplate.SalesDocuments.WhereStatusDebtorActive}] AND SalesDocument_Edit_Status_Dimension_ID=[{GetItemIDbyGuid(c8a01e59-a7f0-426f-808e-1fa1df74bd17)}] AND COALESCE (SalesDocument_Remittance_Status_Dimension_ID, 0) <> " &
 									CStr(Portal.GetItemIDbyGUID("e995c884-fdd6-44b7-a309-5620e2ef81c3")) &
-									" AND SalesDocument_BOID IN (" & Portal.ConfigurationInfo.BusinessObjectGroupInfos("c4ced81c-adc6-4b25-a9c4-c8f43bdfc0d8").MembersID & ") AND SalesDocument_DebtorRelationGuid='" & Replace(add, "'", "''") & "'"), True)
+									" AND SalesDocument_BOID IN (" & Portal.ConfigurationInfo.BusinessObjectGroupInfos("c4ced81c-adc6-4b25-a9c4-c8f43bdfc0d8").MembersID & ") AND SalesDocument_DebtorRelationGuid='" & Replace(add, "'", "''") & "'", True))
 				For i As Integer = 0 To tbl.RowCount - 1
 					m_ids.Add(CLng(tbl.GetValue(i, "SalesDocument_ID")))
 				Next

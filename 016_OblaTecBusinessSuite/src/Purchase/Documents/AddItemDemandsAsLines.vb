@@ -51,10 +51,10 @@ Namespace Purchase.Documents
 
                     ' Create Line
                     Dim Item As BusinessItem = PurchasingDocument.CreateItem("0fb786a4-8f12-4287-b413-9b0b65c2b669", False)
-                    Item.Properties.Item(Prefix & "Item_PurchaseDocument_ID").ManagedValue = PurchasingDocument.ID
+                    Item.Properties.Item("PurchaseDocumentItem_PurchaseDocument_ID").ManagedValue = PurchasingDocument.ID
 
                     lPos += 1
-                    Item.Properties.Item(Prefix & "Item_NodeOrder").ManagedValue = lPos
+                    Item.Properties.Item("PurchaseDocumentItem_NodeOrder").ManagedValue = lPos
                     Item.Properties("PurchaseDocumentItem_DeliveryDate").ManagedValue = tmp_dDDT
                     Item.Properties("PurchaseDocumentItem_ProductVariant_ID").ManagedValue = tmp_lProductVariant
                     Item.Properties("PurchaseDocumentItem_Product_ID").ManagedValue = tmp_lProduct

@@ -973,7 +973,7 @@ Namespace Reports.ActiveReport
             For i As Integer = 0 To SubReportInfosList.Count - 1
                 Dim SRI As SubReportInfos = CType(SubReportInfosList.Item((i)), SubReportInfos)
                 If Not SRI Is Nothing Then
-                    MI.Add("OSR_" & SRI.Name, SRI.CaptionKey, , SRI.CaptionKey)
+                    MI.Add("OSR_" & SRI.Name, SRI.CaptionKey, "", SRI.CaptionKey)
                 End If
             Next
 

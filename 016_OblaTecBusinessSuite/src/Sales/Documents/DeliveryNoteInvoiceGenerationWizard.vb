@@ -15,7 +15,7 @@ Namespace Sales.Documents
 
             ' The placeholders get the number of delivery notes and of invoices. Nothing is
             ' generated unless the answer is YES.
-            If Parent.MsgBox(String.Format(Parent.GetCaptionByKey("ConfirmCollectiveInvoiceGenerationQuestion"), groups.Sum(Function(x) x.Count), groups.Count()), "Prime", caption:="") = BW2Browser.Forms.MessageBoxButton.YES Then
+            If Parent.MsgBox(String.Format(Parent.GetCaptionByKey("ConfirmCollectiveInvoiceGenerationQuestion"), groups.Sum(Function(x) x.Count), groups.Count()), "Prime", BW2Browser.Forms.MessageBoxStyle.Question, BW2Browser.Forms.MessageBoxButtonStyle.YesNo) = BW2Browser.Forms.MessageBoxButton.YES Then
                 ExecuteWithProgressItem(Sub(cancellationToken, progressChange) generator.Generate(groups, cancellationToken, progressChange))
             End If
         End Sub

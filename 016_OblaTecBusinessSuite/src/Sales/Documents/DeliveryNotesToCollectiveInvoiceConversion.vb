@@ -83,7 +83,7 @@ Namespace Sales.Documents
 
             ' The action's SQL restriction is evaluated against this delivery note to check that
             ' its status allows collective invoicing.
-            Dim strCondition As String = sbi.BusinessObject.ActionInfos("ProcessToCollectiveInvoice").SQLRestriction
+            Dim strCondition As String = DirectCast(sbi.BusinessObject.ActionInfos("ProcessToCollectiveInvoice"), OblaTec.BW2Browser.Infos.IUpdatableActionInfo).SqlRestriction
 
             ' A missing restriction is a setup error, not a user cancellation.
             If String.IsNullOrEmpty(strCondition) Then Throw New InvalidOperationException("Cannot retrieve restrictions for the action [ProcessToCollectiveInvoice]")

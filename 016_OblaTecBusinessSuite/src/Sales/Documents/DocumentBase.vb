@@ -1199,8 +1199,8 @@ Public MustInherit Class DocumentBase
                 message.SetInt32("cSuccess", successCount)
                 message.SetInt32("cFailed", failedCount)
                 backgroundProcess.SetInfoLine1(LocalizableMessageTranslator.Translate(message))
-                ts.Information0(message.GetDefaultMessage)
-            End Function)
+                ts.Information0(message.ToString())
+            End Function, False)
     End Sub
 
     ''' <summary>

@@ -375,7 +375,7 @@ Namespace Sales.Documents
               Save()
             End If
           End If
-          Dim autoPacking = New AutomaticPacking(Me)
+          Dim autoPacking = New AutomaticPacking(Me, Nothing)
           Dim itemIds = New List(Of Int64)
           For i = 0 To dt.RowCount - 1
             itemIds.Add(dt.GetValue(i, Constants.Sales.Properties.ItemId.Name))

@@ -252,7 +252,7 @@ Namespace SalesPurchaseBase.Documents
             MyBase.OnCreate()
 
             'Adding runtime property to save filter value
-            Properties.Add("Runtime_AutoNumberFilter", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, False)
+            Properties.Add("Runtime_AutoNumberFilter", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
             ' The filter is set before the number so that numbering can use it.
             SetAutoNumberFilter()
             SetAutoNumber()
@@ -260,7 +260,7 @@ Namespace SalesPurchaseBase.Documents
             ' Net amount before tax, rounding difference and rounding correction, e.g. total
             ' 119.00, tax 19.00, difference 0.02, correction -0.02 gives 119.00 - 19.00 - 0.02 +
             ' 0.02 = 100.00.
-            Properties.Add("Runtime_AmountBeforeTax", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, False).ManagedValue = CDec(MyBase.Properties(m_Prefix & "Document_AmountTotal").Value) - CDec(MyBase.Properties(m_Prefix & "Document_AmountTax").Value) - CDec(MyBase.Properties(m_Prefix & "Document_AmountRoundingDiff").Value) - CDec(MyBase.Properties(m_Prefix & "Document_AmountRoundingCorrection").Value)
+            Properties.Add("Runtime_AmountBeforeTax", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal).ManagedValue = CDec(MyBase.Properties(m_Prefix & "Document_AmountTotal").Value) - CDec(MyBase.Properties(m_Prefix & "Document_AmountTax").Value) - CDec(MyBase.Properties(m_Prefix & "Document_AmountRoundingDiff").Value) - CDec(MyBase.Properties(m_Prefix & "Document_AmountRoundingCorrection").Value)
 
             Dim boi As BusinessObjectInfo = GetAccountBusinessObjectInfo()
             If boi IsNot Nothing Then
@@ -305,7 +305,7 @@ Namespace SalesPurchaseBase.Documents
             menu = Nothing
 
             ' Holds the base currency ID so it can be compared with the document currency.
-            Properties.Add("Runtime_Base_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, False).Value = CurrencyCalculatorFactory.Instance.BaseCurrency.Id
+            Properties.Add("Runtime_Base_Currency_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal).Value = CurrencyCalculatorFactory.Instance.BaseCurrency.Id
 
             Menus.Add("SetTargetDeliveryDate", "SetTargetDeliveryDate", "ClbCalendarDateTime", "")
 

@@ -862,7 +862,7 @@ Namespace Reports.ActiveReport.Reports
         ''' </summary>
         Protected Overridable Sub OnDataInitialize()
             Dim dh As Hashtable = m_RE.ActiveReportDataBinder.GetDataFields()
-            m_DetailFields = m_RE.ActiveReportDataBinder.Item(DataBinder.SQLType.Detail)
+            m_DetailFields = m_RE.ActiveReportDataBinder.DataFields(DataBinder.SQLType.Detail)
             Dim i As IEnumerator = dh.Keys.GetEnumerator
             While i.MoveNext
                 Dim key As String = CStr(i.Current)
@@ -1651,7 +1651,7 @@ Namespace Reports.ActiveReport.Reports
                                     bAddControls = True
                                 End If
                             Case DataBinder.SQLType.Master
-                                Dim SetHeader As Hashtable = m_RE.ActiveReportDataBinder.Item(DataBinder.SQLType.Master)
+                                Dim SetHeader As Hashtable = m_RE.ActiveReportDataBinder.DataFields(DataBinder.SQLType.Master)
                                 If SetHeader.ContainsKey(Field.DataField) Then
                                     Dim v As String = CStr(SetHeader(Field.DataField))
                                     ' DataField and FieldName are equal here, so both lookups hit
@@ -1667,14 +1667,14 @@ Namespace Reports.ActiveReport.Reports
                                 ' Only the first detail row decides whether a detail field gets
                                 ' its pair of controls.
                                 If Details IsNot Nothing AndAlso Details.RowCount > 0 Then
-                                    Dim SetDetail As Hashtable = m_RE.ActiveReportDataBinder.Item(DataBinder.SQLType.Detail)
+                                    Dim SetDetail As Hashtable = m_RE.ActiveReportDataBinder.DataFields(DataBinder.SQLType.Detail)
                                     If SetDetail.ContainsKey(Field.DataField) Then
                                         Dim ColIndex As Integer = CInt(SetDetail(Field.DataField))
                                         bAddControls = ((ValidateValue(Details.GetValue(0, ColIndex)) IsNot Nothing AndAlso Trim(CStr(Details.GetValue(0, ColIndex))) <> ""))
                                     End If
                                 End If
                             Case DataBinder.SQLType.Report
-                                Dim SetReport As Hashtable = m_RE.ActiveReportDataBinder.Item(DataBinder.SQLType.Report)
+                                Dim SetReport As Hashtable = m_RE.ActiveReportDataBinder.DataFields(DataBinder.SQLType.Report)
                                 If SetReport.ContainsKey(Field.DataField) Then
                                     Dim v As String = CStr(SetReport(Field.DataField))
                                     bAddControls = ((ValidateValue(v) IsNot Nothing AndAlso Trim(v) <> ""))

@@ -43,8 +43,7 @@ Namespace Sales.Documents.Items
             ' OnPropertyChanged keeps the two opposite in both directions.
             Me.Properties.Add("Runtime_InvertedIncludeInSum",
                               BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean,
-                              True, Infos.PropertyInfo.ContentType.ctNormal,
-                              BusinessProperty.BusinessPropertySystemProperties.None).Value = Not CBool(Properties.Item("SalesDocumentItem_IncludeInSum").Value)
+                              True, Infos.PropertyInfo.ContentType.ctNormal).Value = Not CBool(Properties.Item("SalesDocumentItem_IncludeInSum").Value)
         End Sub
 
         Protected Overrides Sub OnLayout()
