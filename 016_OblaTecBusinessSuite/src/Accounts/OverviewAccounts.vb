@@ -14,7 +14,7 @@ Namespace Accounts
 
             ' Only administrators get the import command; other users never see the menu item.
             If Portal.User.IsAdmin Then
-                Me.Menus.Add("ImportFromEShop", "ImportFromWebShop", "LogProductsShop", "").CustomData(RibbonMenuExtensions.RibbonPropertiesTag) = "group=eshop;groupText=eShop"
+                Me.Menus.Add("ImportFromEShop", "ImportFromWebShop", "LogProductsShop", "").CustomData(OblaTec.BW2Browser.Tools.MenuItem.PROPERTIES_KEY) = "group=eshop;groupText=eShop"
             End If
         End Sub
 

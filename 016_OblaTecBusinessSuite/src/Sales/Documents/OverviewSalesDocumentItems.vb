@@ -83,7 +83,7 @@ Public Class OverviewSalesDocumentItems
             Dim companyId = 0L
             ' This is the BOID of plain sales document items; a selected row with any other BOID
             ' aborts the whole change before anything is saved.
-            Dim salesDocumentBOId As Long = Portal.GetItemIDbyGUID(TradeDataBOID.SalesDocumentItem)
+            Dim salesDocumentBOId As Long = Portal.GetItemIDbyGUID(OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase.GUID_SALES_LINE_PRODUCT)
 
             ' Validate all the item belong to the same company; it also allows to built the validation rule SQL.
             selectedIds.ForEach(Function(lineId1 As Long) As Object
@@ -112,7 +112,7 @@ Public Class OverviewSalesDocumentItems
                                  Return docId1.CompareTo(docId2)
                              End Function)
 
-            Dim itemInfo = Portal.ConfigurationInfo.BusinessObjectInfos(TradeDataBOID.SalesDocumentItem).PropertyInfos("SalesDocumentItem_Taxcode_ID")
+            Dim itemInfo = Portal.ConfigurationInfo.BusinessObjectInfos(OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase.GUID_SALES_LINE_PRODUCT).PropertyInfos("SalesDocumentItem_Taxcode_ID")
             Dim validationRule As String = itemInfo.ValidationRuleSQL
             ' Limits the browse to tax codes of the selected lines' company; with no selection
             ' companyId stays 0.

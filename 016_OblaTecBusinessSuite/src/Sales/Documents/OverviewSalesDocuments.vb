@@ -21,7 +21,7 @@ Public Class OverviewSalesDocuments
         MyBase.OnCreate()
 
         ' Only eShop operators get the import menu.
-        If Portal.User.IsInRole(RoleID.EShopOperator) Then
+        If Portal.User.IsInRole(Nortavex.Business.Constants.Security.Roles.ECommerce.Guid) Then
             Dim mi As MenuItem = Menus.Add("ImportFromEShop", "ImportFromWebShop", "LogProductsShop", "")
             mi.CustomData(MenuItem.PROPERTIES_KEY) = "group=eshop;groupText=eShop"
         End If

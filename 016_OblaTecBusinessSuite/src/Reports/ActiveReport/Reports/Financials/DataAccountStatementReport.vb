@@ -64,7 +64,7 @@ Namespace Reports.ActiveReport.Reports.Financials
 
                     If isBatch Then
                         counterparty = ReportEngine.GetCaptionByKey("Various")
-                        If CType(TableDetail.GetValue(lRowIndex, "FinancialStatementItem_CreditDebitType"), Byte) = FinancialStatementBase.BaseCreditDebitTypeEnum.Credit Then
+                        If CType(TableDetail.GetValue(lRowIndex, "FinancialStatementItem_CreditDebitType"), Byte) = OblaTec.BusinessSuite.Financials.FinancialStatements.FinancialStatement.FinancialStatementCreditDebitCode.Credit Then
                             sb.AppendLine(ReportEngine.GetCaptionByKey("CreditStatement"))
                         Else
                             sb.AppendLine(ReportEngine.GetCaptionByKey("DebitStatement"))

@@ -146,7 +146,7 @@ Namespace Reports.ActiveReport.Reports.Sales
 					Next
 
 					'CAS-04877: voor level met summary totals and total below moet het sumbedrag niet getoond worden
-					If DirectCast(Me.ReportEngine.ActiveReportDataBinder, DataDocumentAndDocumentItemBaseReport).SummaryTotalLocation = Business.SummaryTotalLocation.SummaryWithTotalBelow Then
+					If DirectCast(Me.ReportEngine.ActiveReportDataBinder, DataDocumentAndDocumentItemBaseReport).SummaryTotalLocation = OblaTec.BusinessSuite.Reports.ActiveReport.Reports.Sales.SummaryTotalLocation.SummaryWithTotalBelow Then
 						Section.Controls("SUM_Amount").Value = Nothing
 					End If
 
