@@ -6,7 +6,6 @@ using System.Windows.Forms;
 using DevExpress.Utils;
 using DevExpress.Utils.Menu;
 using DevExpress.XtraEditors.Repository;
-using DevExpress.XtraRichEdit;
 using DevExpress.XtraTreeList;
 using DevExpress.XtraTreeList.Columns;
 using DevExpress.XtraTreeList.Menu;
@@ -122,7 +121,7 @@ namespace Nortavex.Controls.Explorer
 
             editor = new RepositoryItemRichTextEdit();
             // Folder captions are rendered as HTML.
-            editor.DocumentFormat = DocumentFormat.Html;
+            editor.DocumentFormat = DevExpress.XtraRichEdit.DocumentFormat.Html;
             this.folders.RepositoryItems.Add(editor);
 
             column.ColumnEdit = editor;

@@ -2,7 +2,6 @@ using OblaTec.BW2Browser;
 using DevExpress.Skins;
 using DevExpress.Utils;
 using DevExpress.Utils.Serializing;
-using DevExpress.Utils.Serializing.Helpers;
 using DevExpress.XtraBars;
 using DevExpress.XtraBars.Alerter;
 using System;
@@ -11,7 +10,6 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using Nortavex.BW2Client.Extensions;
 using DevExpress.XtraLayout.Customization;
-using DevExpress.XtraBars.Docking2010;
 
 namespace Nortavex.Controls.Explorer
 {

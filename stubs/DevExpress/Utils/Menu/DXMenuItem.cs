@@ -25,6 +25,12 @@ namespace DevExpress.Utils.Menu
             }
         }
 
+        public DXMenuItem(string caption, EventHandler click, Image image)
+            : this(caption, click)
+        {
+            Image = image;
+        }
+
         public event EventHandler Click;
 
         public string Caption { get; set; }
@@ -33,9 +39,18 @@ namespace DevExpress.Utils.Menu
 
         public bool BeginGroup { get; set; }
 
-        public Image Image { get; set; }
+        public Image Image
+        {
+            get => ImageOptions.Image;
+            set => ImageOptions.Image = value;
+        }
+
+        public DXMenuItemImageOptions ImageOptions { get; } = new DXMenuItemImageOptions();
 
         public bool Visible { get; set; } = true;
+
+        /// <summary>False: the entry is shown greyed out and can't be clicked.</summary>
+        public bool Enabled { get; set; } = true;
 
         public bool CloseMenuOnClick { get; set; } = true;
 
@@ -44,5 +59,17 @@ namespace DevExpress.Utils.Menu
         {
             Click?.Invoke(this, EventArgs.Empty);
         }
+    }
+
+    /// <summary>A menu entry shown with a check mark when Checked.</summary>
+    public class DXMenuCheckItem : DXMenuItem
+    {
+        public DXMenuCheckItem(string caption, bool check, Image image, EventHandler checkedChanged)
+            : base(caption, checkedChanged, image)
+        {
+            Checked = check;
+        }
+
+        public bool Checked { get; set; }
     }
 }

@@ -4,13 +4,28 @@ using System.Windows.Forms;
 
 namespace DevExpress.Utils.Menu
 {
-    public class DXPopupMenu : DXSubMenuItem
+    public class DXPopupMenu : DXSubMenuItem, System.IDisposable
     {
+        private ContextMenuStrip shown;
+
+        /// <summary>The WinForms menu that shows the items (the last one made is closed by HidePopup).</summary>
         public ContextMenuStrip ToContextMenuStrip()
         {
             var strip = new ContextMenuStrip();
             AddItems(strip.Items, Items);
+            shown = strip;
             return strip;
+        }
+
+        public void HidePopup()
+        {
+            shown?.Close();
+        }
+
+        public void Dispose()
+        {
+            shown?.Dispose();
+            shown = null;
         }
 
         private static void AddItems(ToolStripItemCollection target, DXMenuItemCollection items)
@@ -27,7 +42,7 @@ namespace DevExpress.Utils.Menu
                     target.Add(new ToolStripSeparator());
                 }
 
-                var menuItem = new ToolStripMenuItem(item.Caption, item.Image) { Tag = item.Tag };
+                var menuItem = new ToolStripMenuItem(item.Caption, item.Image) { Tag = item.Tag, Enabled = item.Enabled, Checked = item is DXMenuCheckItem check && check.Checked };
                 var source = item;
                 menuItem.Click += (o, e) => source.PerformClick();
                 if (item is DXSubMenuItem subMenu)

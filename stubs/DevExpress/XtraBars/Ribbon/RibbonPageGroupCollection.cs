@@ -1,28 +1,37 @@
 // Stand-in for DevExpress.XtraBars.Ribbon.RibbonPageGroupCollection (no registry serves
-// DevExpress): the groups of a ribbon page, left to right.
+// DevExpress): the groups of a ribbon page, left to right; the page shows them again after each
+// change.
 using System;
-using System.Collections.Generic;
+using System.Collections.ObjectModel;
 
 namespace DevExpress.XtraBars.Ribbon
 {
-    public class RibbonPageGroupCollection
+    public class RibbonPageGroupCollection : Collection<RibbonPageGroup>
     {
-        private readonly List<RibbonPageGroup> groups = new List<RibbonPageGroup>();
-        private readonly Action<RibbonPageGroup> added;
+        private readonly RibbonPage page;
+        private readonly Action changed;
 
-        internal RibbonPageGroupCollection(Action<RibbonPageGroup> added)
+        internal RibbonPageGroupCollection(RibbonPage page, Action changed)
         {
-            this.added = added;
+            this.page = page;
+            this.changed = changed;
         }
 
-        public int Count => groups.Count;
-
-        public RibbonPageGroup this[int index] => groups[index];
-
-        public void Add(RibbonPageGroup group)
+        /// <summary>The group with that caption, or null.</summary>
+        public RibbonPageGroup this[string text]
         {
-            groups.Add(group);
-            added(group);
+            get
+            {
+                foreach (var group in this)
+                {
+                    if (group.Text == text)
+                    {
+                        return group;
+                    }
+                }
+
+                return null;
+            }
         }
 
         public void AddRange(RibbonPageGroup[] groups)
@@ -31,6 +40,26 @@ namespace DevExpress.XtraBars.Ribbon
             {
                 Add(group);
             }
+        }
+
+        protected override void InsertItem(int index, RibbonPageGroup item)
+        {
+            base.InsertItem(index, item);
+            item.Page = page;
+            changed();
+        }
+
+        protected override void RemoveItem(int index)
+        {
+            this[index].Page = null;
+            base.RemoveItem(index);
+            changed();
+        }
+
+        protected override void ClearItems()
+        {
+            base.ClearItems();
+            changed();
         }
     }
 }
