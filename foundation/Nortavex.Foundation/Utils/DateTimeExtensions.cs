@@ -50,7 +50,13 @@ namespace Nortavex.Utils
             return second < first ? second : first;
         }
 
-
+        /// <summary>
+        /// True when the value has no time of day (midnight).
+        /// </summary>
+        public static bool IsDateOnly(this DateTime date)
+        {
+            return date.TimeOfDay == TimeSpan.Zero;
+        }
 
         public static bool IsWeekEnd(this DateTime date)
         {
