@@ -241,13 +241,13 @@ Public Class ConvertRtfTovNextHtml
     Private Sub ConvertPropertyToDBScript(ByVal dbs As DBScript, ByVal itemId As Long, ByVal itemBoid As Long,
                                           ByVal propertyName As String, ByVal propertyValue As String)
         ' Values in neither format are left untouched and get no backup.
-        If FormattedTextConverter.IsRtf(propertyValue) OrElse FormattedTextConverter.IsBW2Html(propertyValue) Then
+        If Nortavex.Controls.FormattedTextConverter.IsRtf(propertyValue) OrElse Nortavex.Controls.FormattedTextConverter.IsBW2Html(propertyValue) Then
             ' The backup is added to the same script ahead of the update, so the original is
             ' kept exactly when the change commits.
             dbs.AddSQL("INSERT INTO terpFormattedTextsBackups (FormattedTextBackup_Item_ID, " &
                        "FormattedTextBackup_Item_BOID, FormattedTextBackup_ColumnName, FormattedTextBackup_Text) " &
                        "VALUES (@1, @2, @3, @4)", itemId, itemBoid, propertyName, propertyValue)
-            propertyValue = FormattedTextConverter.ConvertToHtml(propertyValue, ConversionImagePath, True)
+            propertyValue = Nortavex.Controls.FormattedTextConverter.ConvertToHtml(propertyValue, ConversionImagePath, True)
             ' Example: src="Temp_files\img1.png" becomes src="../<m_GetImageUrl>/img1". Group
             ' 2 stops at the first dot, so the extension is dropped.
             propertyValue = Text.RegularExpressions.Regex.Replace(propertyValue, $"src=""({ImageTempFilesFolderName}\\)(.+?)((\..+?"")|"")",

@@ -2167,18 +2167,18 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             Dim placeholder = EmailLayoutPlaceholders.Instance.Salutation
 
             If remarks.IndexOf(placeholder.EndAnchorName) >= 0 Then
-                remarks = FormattedTextConverter.AddHtmlContentAfterBookmark(
+                remarks = Nortavex.Controls.FormattedTextConverter.AddHtmlContentAfterBookmark(
                     remarks, placeholder.EndAnchorName, html)
             Else
-                Dim mergeOptions = FormattedTextConverter.MergeOptions.ContinuesAfterTag
+                Dim mergeOptions = Nortavex.Controls.FormattedTextConverter.MergeOptions.ContinuesAfterTag
 
                 Dim placeHolderText = Constants.Activities.Registry.SalutationPlaceholder.Value
                 If Not String.IsNullOrEmpty(placeHolderText) Then
                     Dim salutation As String = GetLetterSalutation(True, SalutationType.Email, 0L)
-                    remarks = FormattedTextConverter.MergeHtmlContentAfterText(
+                    remarks = Nortavex.Controls.FormattedTextConverter.MergeHtmlContentAfterText(
                         New String() {remarks, html}, New String() {salutation, placeHolderText}, mergeOptions, Nothing)
                 Else
-                    remarks = FormattedTextConverter.MergeHtmlContentAfterText(
+                    remarks = Nortavex.Controls.FormattedTextConverter.MergeHtmlContentAfterText(
                         New String() {remarks, html}, New String() {}, mergeOptions, Nothing)
                 End If
             End If
@@ -2979,7 +2979,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             Next kvp
         End If
 
-        Dim allHtmlContent As String = FormattedTextConverter.MergeHtmlContent(
+        Dim allHtmlContent As String = Nortavex.Controls.FormattedTextConverter.MergeHtmlContent(
             New String() {emailTitle, dividerHtml, emailBody}, modifiedPictures)
 
         Dim directoryName = Path.Combine(Portal.TempPath, "PrintPreview")
@@ -3050,7 +3050,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
             content = GetCaptionByKey(("ArchivedActivityText"))
         Else
             content = CStr(table.GetValue("Activity_Remarks"))
-            content = FormattedTextConverter.ConvertToHtml(content)
+            content = Nortavex.Controls.FormattedTextConverter.ConvertToHtml(content)
         End If
 
         Return content
@@ -3238,7 +3238,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
         End If
 
         If Not String.IsNullOrEmpty(s) Then _
-            s = FormattedTextConverter.ConvertToHtml(s)
+            s = Nortavex.Controls.FormattedTextConverter.ConvertToHtml(s)
 
         Return s
     End Function

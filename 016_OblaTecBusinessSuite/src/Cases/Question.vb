@@ -43,7 +43,7 @@ Public Class Question
             Dim parentRemarks As String = Parent.Properties("Case_Remarks").Value
             ' Empty or null parent remarks leave the question's remarks untouched.
             If Not String.IsNullOrEmpty(parentRemarks) Then
-                Properties(QuestionRemarksFieldName).Value = FormattedTextConverter.ConvertToHtml(parentRemarks)
+                Properties(QuestionRemarksFieldName).Value = Nortavex.Controls.FormattedTextConverter.ConvertToHtml(parentRemarks)
             End If
         End If
     End Sub

@@ -172,17 +172,17 @@ Namespace Documents
             Dim email As EmailBase = CreateItem(Nortavex.Business.Constants.Activities.Objects.Email.Guid, False)
             email.Properties("Activity_Subject").Value = text
             Dim remarks As String = CStr(email.Properties("Activity_Remarks").ManagedValue)
-            Dim salutationMergeOptions As Nortavex.Controls.FormattedTextConverter.MergeOptions = FormattedTextConverter.MergeOptions.ReplaceWhitespace
+            Dim salutationMergeOptions As Nortavex.Controls.FormattedTextConverter.MergeOptions = Nortavex.Controls.FormattedTextConverter.MergeOptions.None
             Dim salutationPlaceholder As String = Nortavex.Business.Constants.Activities.Registry.SalutationPlaceholder.Value
             If Not String.IsNullOrEmpty(salutationPlaceholder) Then
                 Dim salutation As String = email.GetLetterSalutation(True, SalutationType.Email, 0)
-                remarks = FormattedTextConverter.MergeHtmlContentAfterText({remarks, urlForContent}, {salutation, salutationPlaceholder}, salutationMergeOptions, Nothing)
+                remarks = Nortavex.Controls.FormattedTextConverter.MergeHtmlContentAfterText({remarks, urlForContent}, {salutation, salutationPlaceholder}, salutationMergeOptions, Nothing)
                 ' The placeholder is replaced only if a salutation was produced.
                 If Not String.IsNullOrEmpty(salutation) Then
                     remarks = remarks.Replace(salutationPlaceholder, salutation)
                 End If
             Else
-                remarks = FormattedTextConverter.MergeHtmlContentAfterText({remarks, urlForContent}, New String() {}, salutationMergeOptions, Nothing)
+                remarks = Nortavex.Controls.FormattedTextConverter.MergeHtmlContentAfterText({remarks, urlForContent}, New String() {}, salutationMergeOptions, Nothing)
             End If
             email.Properties("Activity_Remarks").ManagedValue = remarks
             email.Properties("Activity3_DeliverAsPrivate").Value = True

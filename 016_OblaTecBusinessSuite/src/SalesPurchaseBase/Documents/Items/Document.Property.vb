@@ -879,15 +879,15 @@ WHERE {Prefix}DocumentItem_ID = {ItemID}")
             ' product query joins such a variant to itself. In that case, or when variant items
             ' are ignored, only the product text is used.
             If productId = productVariantId OrElse captionHandlingId = Constants.Sales.Dimensions.CaptionHandlingIgnoreVariantItem.Id Then
-                Return FormattedTextConverter.MergeRtfContent({productDescription, CStr(customerDescription)}, True, True)
+                Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productDescription, CStr(customerDescription)}, True, True)
             Else
                 Try
                     ' Only the variant text is converted to RTF. A failed conversion drops just
                     ' that text and keeps the rest.
-                    If FormattedTextConverter.IsHtml(productVariantDescription) Then
-                        productVariantDescription = FormattedTextConverter.ConvertHtmlToRtf(productVariantDescription, Nothing)
-                    ElseIf FormattedTextConverter.IsBW2Html(productVariantDescription) Then
-                        productVariantDescription = FormattedTextConverter.ConvertBW2HtmlToRtf(productVariantDescription)
+                    If Nortavex.Controls.FormattedTextConverter.IsHtml(productVariantDescription) Then
+                        productVariantDescription = Nortavex.Controls.FormattedTextConverter.ConvertHtmlToRtf(productVariantDescription, Nothing)
+                    ElseIf Nortavex.Controls.FormattedTextConverter.IsBW2Html(productVariantDescription) Then
+                        productVariantDescription = Nortavex.Controls.FormattedTextConverter.ConvertBW2HtmlToRtf(productVariantDescription)
                     End If
                 Catch ex As Exception
                     Portal.Trace.Log(ex, "Convertion of Product-Variant description to RTF failed. The description is ignored.", Me)
@@ -898,11 +898,11 @@ WHERE {Prefix}DocumentItem_ID = {ItemID}")
                 ' the variant text before the product text. Any other handling gives product text,
                 ' then variant text.
                 If captionHandlingId = Constants.Sales.Dimensions.CaptionHandlingReplacedItem.Id Then
-                    Return FormattedTextConverter.MergeRtfContent({productVariantDescription, CStr(customerDescription)}, True, True)
+                    Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productVariantDescription, CStr(customerDescription)}, True, True)
                 ElseIf captionHandlingId = Constants.Sales.Dimensions.CaptionHandlingPlacedAheadOfItem.Id Then
-                    Return FormattedTextConverter.MergeRtfContent({productVariantDescription, productDescription, CStr(customerDescription)}, True, True)
+                    Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productVariantDescription, productDescription, CStr(customerDescription)}, True, True)
                 Else
-                    Return FormattedTextConverter.MergeRtfContent({productDescription, productVariantDescription, CStr(customerDescription)}, True, True)
+                    Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productDescription, productVariantDescription, CStr(customerDescription)}, True, True)
                 End If
             End If
         End Function
