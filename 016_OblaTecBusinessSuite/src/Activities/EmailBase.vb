@@ -930,6 +930,18 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
         Return CreateEmailAccountInfoProvider(purpose, emalFormat, Nothing)
     End Function
 
+    ''' <summary>
+    ''' The sender accounts of the assigned user (and the teams they belong to) or, while no user
+    ''' is assigned, of the assigned team.
+    ''' </summary>
+    Protected Function CreateEmailAccountInfoProvider(purpose As EmailPurpose, format As EmailFormat,
+                                                      originalContent As OriginalEmailContent) As IEmailAccountInfoProvider
+        Dim ownerProperty As String = If(Properties("Activity_AssignedTo_Personnel_ID").IsEmpty,
+                                         "Activity_AssignedTo_Team_ID", "Activity_AssignedTo_Personnel_ID")
+        Return New EmailAccountInfoProvider(Portal, format, purpose, originalContent,
+                                            New Nortavex.ObjectModel.ItemUniqueId(Properties(ownerProperty).ValueAsInt64))
+    End Function
+
     Protected Overrides Sub SetDefaultSecurity()
         SetDefaultSecurity(Nothing, Constants.Common.Dimensions.SecurityPrivate.Id)
     End Sub
@@ -2168,9 +2180,9 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
 
             If remarks.IndexOf(placeholder.EndAnchorName) >= 0 Then
                 remarks = Nortavex.Controls.FormattedTextConverter.AddHtmlContentAfterBookmark(
-                    remarks, placeholder.EndAnchorName, html)
+                    remarks, placeholder.EndAnchorName, html, Nortavex.Controls.FormattedTextConverter.MergeOptions.None, Nothing)
             Else
-                Dim mergeOptions = Nortavex.Controls.FormattedTextConverter.MergeOptions.ContinuesAfterTag
+                Dim mergeOptions = Nortavex.Controls.FormattedTextConverter.MergeOptions.None
 
                 Dim placeHolderText = Constants.Activities.Registry.SalutationPlaceholder.Value
                 If Not String.IsNullOrEmpty(placeHolderText) Then

@@ -108,10 +108,10 @@ Namespace Activities
 
 						' Text mode inserts the HTML through InsertText, and HTML mode inserts it
 						' at the cursor. Any other mode inserts nothing.
-						If htmlEditor.Mode = Nortavex.Controls.HTMLTextEditorControl.ControlMode.TextEditor Then
+						If htmlEditor.Mode = Nortavex.Controls.HTMLTextEditorControl.ControlMode.SourceEditor Then
 							htmlEditor.InsertText(externalInput.GetHtml(InputFormat.EventDetails))
-						ElseIf htmlEditor.Mode = Nortavex.Controls.HTMLTextEditorControl.ControlMode.HTMLEditor Then
-							htmlEditor.InsertHTML(externalInput.GetHtml(InputFormat.EventDetails), Nortavex.Controls.HTMLTextEditorControl.InsertPosition.AtCursor)
+						ElseIf htmlEditor.Mode = Nortavex.Controls.HTMLTextEditorControl.ControlMode.Editor Then
+							htmlEditor.InsertHTML(externalInput.GetHtml(InputFormat.EventDetails), Nortavex.Controls.HTMLTextEditorControl.InsertPosition.Current)
 						End If
 					End If
 				End If

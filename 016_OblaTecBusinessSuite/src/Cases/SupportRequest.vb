@@ -131,7 +131,7 @@ Namespace Cases
 								End If
 
 							End If
-							Properties("Case_Remarks").Value = Nortavex.Controls.FormattedTextConverter.ConvertToHtml(remarks, , , pictures)
+							Properties("Case_Remarks").Value = Nortavex.Controls.FormattedTextConverter.ConvertToHtml(remarks, Nothing, False, pictures)
 						End If
 					End If
 

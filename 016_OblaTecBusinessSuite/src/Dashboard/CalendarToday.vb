@@ -8,9 +8,9 @@ Namespace Dashboard
 
 		Protected Overrides Sub OnLayout()
 			MyBase.OnLayout()
-			Dim calendar As Calendar.CalendarControl = Host.Control("Calendar1")
-			calendar.ViewMode = Calendar.CalendarControl.DayMode.Day
-			calendar.TimeScaleMode = Calendar.CalendarControl.MinuteMode.HalfHour
+			Dim calendar As Nortavex.Controls.Calendar.CalendarControl = Host.Control("Calendar1")
+			calendar.ViewMode = Nortavex.Controls.Calendar.CalendarControl.DayMode.Day1
+			calendar.TimeScaleMode = Nortavex.Controls.Calendar.CalendarControl.MinuteMode.Time30
 			calendar.MenuItemEnabledToday = False
 			calendar.MenuItemEnabledViewMode = False
 			calendar.MenuItemEnabledFilter = False
@@ -22,7 +22,7 @@ Namespace Dashboard
       Select Case True
         Case sender.Name = "Calendar1"
           Select Case True
-            Case TypeOf e Is Calendar.CalendarControl.RefreshingData, TypeOf e Is Calendar.CalendarControl.RefreshingDataCompleted
+            Case TypeOf e Is Nortavex.Controls.Calendar.CalendarControl.RefreshingData, TypeOf e Is Nortavex.Controls.Calendar.CalendarControl.RefreshingDataCompleted
               'This handler is necessary because the resulting table of the calendar data is cached!
               'If the filter on the supreior item and the filter on the managed item are not identical,
               'then the resulting table that has to be put in the cache will be different kind of cases
@@ -30,14 +30,14 @@ Namespace Dashboard
               'datasource and the data source table is different from the result table thus, the table 
               'used as a data source will become the one of the last case processed.
               'This scenario will cause problems and to avoid it, here we coded a handler
-              Dim ee As Calendar.CalendarControl.RefreshingDataBase = CType(e, Object)
+              Dim ee As Nortavex.Controls.Calendar.CalendarControl.RefreshingDataBase = CType(e, Object)
               If ee.Filters <> "" Then ee.Filters &= " AND "
               ee.Filters &= " (Activity_AssignedTo_Personnel_ID=[{CurrentUserID}])"
-            Case TypeOf e Is Calendar.CalendarControl.OnBeforeFilterSelectionChange
-              Dim ee As Calendar.CalendarControl.OnBeforeFilterSelectionChange = CType(e, Object)
+            Case TypeOf e Is Nortavex.Controls.Calendar.CalendarControl.OnBeforeFilterSelectionChange
+              Dim ee As Nortavex.Controls.Calendar.CalendarControl.OnBeforeFilterSelectionChange = CType(e, Object)
               ee.Handled = True
               ee.Cancel = False
-            Case TypeOf e Is Calendar.CalendarControl.OnFilterSelectionChanged
+            Case TypeOf e Is Nortavex.Controls.Calendar.CalendarControl.OnFilterSelectionChanged
               e.Handled = True
           End Select
       End Select

@@ -304,7 +304,7 @@ Namespace KnowledgeDesktop
             ' called once data is not valid anymore
             ' could be called again before ready, but should only call update once (otherwise it will just end up calling update serveral times, with no added value)
 
-            Dim tagFolders As IEnumerable(Of Nortavex.Controls.Explorer.TagFolderInfo) = Nortavex.ContainerFactory.GetItem(Of Nortavex.Controls.Explorer.ITagFolderStructureProvider)().GetTagFolderStructure({Business.Constants.Activities.Objects.Email.Guid}).GetAwaiter().GetResult()
+            Dim tagFolders As IEnumerable(Of Nortavex.Controls.Explorer.TagFolderInfo) = Nortavex.ContainerFactory.GetItem(Of Nortavex.Controls.Explorer.ITagFolderStructureProvider)().GetTagFolderStructure({Business.Constants.Activities.Objects.Email.Guid}, Nothing, Nothing).GetAwaiter().GetResult()
             ' Counts inbox e-mails that are assigned to the current user, are outside the recycle
             ' bin, match the read subquery template and are related to any item below the e-mail
             ' tag folders. TOP caps the rows at tagFoldersCountLimit. The folder structure above

@@ -14,7 +14,7 @@ namespace Nortavex.Controls.Scheduler
     /// <summary>
     /// Vista per la scelta della data di start
     /// </summary>
-    interface IStartView : IModalView<StartViewModelLayout, StartViewModelItem, StartViewModel> { }
+    public interface IStartView : IModalView<StartViewModelLayout, StartViewModelItem, StartViewModel> { }
 
     /// <summary>
     /// Dialog for choosing only the start date. The limits and the mask come from
