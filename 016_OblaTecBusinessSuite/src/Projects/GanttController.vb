@@ -36,7 +36,7 @@ Public MustInherit Class GanttController
         ' TargetControl calls the overridden GanttControlName here, before the derived constructor
         ' has run, so an override must return its name without relying on derived fields. The
         ' owner must be open and hosted at this point, or TargetControl is Nothing.
-        Me.TargetControl.DisplayMode = Nortavex.Controls.Gantt.DisplayMode.All
+        Me.TargetControl.DisplayMode = Nortavex.Controls.Gantt.DisplayMode.ProjectsAndSubprojects
     End Sub
 
     ''' <summary>

@@ -26,7 +26,7 @@ Namespace Projects
             MyBase.New(biOwner)
             ' The host must already contain a control under GanttControlName, otherwise this line
             ' fails with a null reference.
-            CType(biOwner.Host.Control(Me.GanttControlName), Nortavex.Controls.Gantt.GanttControl).DisplayMode = Nortavex.Controls.Gantt.DisplayMode.Grouped
+            CType(biOwner.Host.Control(Me.GanttControlName), Nortavex.Controls.Gantt.GanttControl).DisplayMode = Nortavex.Controls.Gantt.DisplayMode.ProjectTasksByEmployee
         End Sub
 
         Public Overrides ReadOnly Property GanttControlName As String
@@ -133,7 +133,7 @@ Namespace Projects
 
                         Dim lngProjectTaskID As Long = table2.GetValue(intRow, "ProjectTask_Project_ID")
 
-                        Dim t2 = New Nortavex.Controls.Gantt.GanttItem(lngID, Nortavex.Controls.Gantt.GanttItemType.Bar)
+                        Dim t2 = New Nortavex.Controls.Gantt.GanttItem(lngID, Nortavex.Controls.Gantt.GanttItemType.Task)
                         t2.Title = strTitle
                         t2.StartDate = dtStart
                         t2.EndDate = dtEnd

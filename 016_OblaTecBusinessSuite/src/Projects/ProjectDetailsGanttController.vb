@@ -21,7 +21,7 @@ Public Class ProjectDetailsGanttController
         MyBase.New(biOwner)
 
         Dim gantt As GanttControl = Me.TargetControl
-        gantt.DisplayMode = DisplayMode.All
+        gantt.DisplayMode = DisplayMode.ProjectsAndSubprojects
         ' Tasks changing elsewhere still reach the chart, because HandleUpdate calls RefreshData
         ' explicitly.
         gantt.FetchDataOnlyOnce = True
@@ -196,7 +196,7 @@ Public Class ProjectDetailsGanttController
                 ' An appointment without a task is placed on the project row.
                 Dim resourceId As Int64 = CType(apptTable.GetValue(i, "Activity_ProjectTask_ID"), Int64)
 
-                Dim gti As New GanttItem(id, GanttItemType.Activity)
+                Dim gti As New GanttItem(id, GanttItemType.Appointment)
                 gti.Title = subject
                 gti.StartDate = start
                 gti.EndDate = Dend

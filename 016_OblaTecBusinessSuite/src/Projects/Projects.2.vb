@@ -140,7 +140,7 @@ Public Class EmployeeTaskGanttController
 
 	Public Sub New(biOwner As BusinessObjects.BusinessItem)
 		MyBase.New(biOwner)
-		TargetControl.DisplayMode = DisplayMode.EntitiesAndResources
+		TargetControl.DisplayMode = DisplayMode.ProjectTasksByEmployee
 		m_Application = biOwner.Application
 	End Sub
 
@@ -307,7 +307,7 @@ Public Class EmployeeTaskGanttController
 				Dim Activity_DateStart As Date = tAppointments.GetValue(r, "Activity_DateStart")
 				Dim Activity_DateEnd As Date = tAppointments.GetValue(r, "Activity_DateEnd")
 
-				Dim it As New GanttItem(Activity_ID, GanttItemType.Activity)
+				Dim it As New GanttItem(Activity_ID, GanttItemType.Appointment)
 				it.Title = Activity_Subject
 				it.StartDate = Activity_DateStart
 				it.EndDate = Activity_DateEnd

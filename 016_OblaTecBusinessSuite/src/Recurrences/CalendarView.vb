@@ -677,7 +677,7 @@ Public Class CalendarView
                 itm.PreparationText = Application.Portal.Cache.GetItemTextMedium(CLng(tTable.GetValue(rowIndex, "Activity_PreProcessingType_Dimension_ID")))
 
                 itm.Postprocessing = CInt(tTable.GetValue(rowIndex, "Activity_PostProcessingMinutes"))
-                itm.PreparationText = Application.Portal.Cache.GetItemTextMedium(CLng(tTable.GetValue(rowIndex, "Activity_PostProcessingType_Dimension_ID")))
+                itm.PostprocessingText = Application.Portal.Cache.GetItemTextMedium(CLng(tTable.GetValue(rowIndex, "Activity_PostProcessingType_Dimension_ID")))
 
 
                 ' NOTE: order sequence of the icons is not important, the seperator HAS TO BE ;

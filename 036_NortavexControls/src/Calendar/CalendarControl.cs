@@ -47,6 +47,7 @@ namespace Nortavex.Controls.Calendar
         private readonly Portal portal;
         private readonly SchedulerControlManager manager;
         private readonly HashSet<long> eventsEnabledBoids = new HashSet<long>();
+        private readonly HashSet<string> disabledMenuKeys = new HashSet<string>();
         private List<Item> items = new List<Item>();
         private ToolBar toolBar;
         private BW2Application application;
@@ -115,6 +116,47 @@ namespace Nortavex.Controls.Calendar
         public DateTime SelectionEndDate => manager.SelectionEndDate;
 
         public FilterToolbar FilterToolBar { get; private set; }
+
+        /// <summary>False: the Today entry is not offered.</summary>
+        public bool MenuItemEnabledToday
+        {
+            get => IsMenuKeyEnabled(TodayMenuKey);
+            set => SetMenuKeysEnabled(value, TodayMenuKey, JumpToDateMenuKey);
+        }
+
+        /// <summary>False: the day, week and month views are not offered.</summary>
+        public bool MenuItemEnabledViewMode
+        {
+            get => IsMenuKeyEnabled(Day1MenuKey);
+            set => SetMenuKeysEnabled(value, Day1MenuKey, Days5MenuKey, Days7MenuKey, MonthViewMenuKey);
+        }
+
+        /// <summary>False: the filter bar cannot be used.</summary>
+        public bool MenuItemEnabledFilter
+        {
+            get => FilterToolBar == null || FilterToolBar.Enabled;
+            set
+            {
+                if (FilterToolBar != null)
+                {
+                    FilterToolBar.Enabled = value;
+                }
+            }
+        }
+
+        /// <summary>False: items cannot be deleted from the calendar.</summary>
+        public bool MenuItemEnabledDelete
+        {
+            get => IsMenuKeyEnabled(DeleteMenuKey);
+            set => SetMenuKeysEnabled(value, DeleteMenuKey);
+        }
+
+        /// <summary>False: no new items are made from the calendar.</summary>
+        public bool MenuItemEnabledNew
+        {
+            get => IsMenuKeyEnabled(NewItemMenuKey);
+            set => SetMenuKeysEnabled(value, NewItemMenuKey);
+        }
 
         FilterToolbar IFilterable.FilterToolbar => FilterToolBar;
 
@@ -487,7 +529,7 @@ namespace Nortavex.Controls.Calendar
         /// <summary>Shows the menu the form gives in OnShowContextMenu, else the control's own.</summary>
         private void ShowContextMenu()
         {
-            var e = new OnShowContextMenu { ContextMenu = new MenuBar() };
+            var e = new OnShowContextMenu { ContextMenu = new MenuBar(), HasSelectedItem = SelectedItem != null && SelectedItem.ID != 0 };
             FillActions(false, SelectedItem);
             if (SelectedItem != null && SelectedItem.ID != 0)
             {
@@ -515,9 +557,36 @@ namespace Nortavex.Controls.Calendar
         /// <summary>Asks the form whether a menu item may be used (it may be, unless the form says no).</summary>
         private bool IsMenuItemEnabled(string key)
         {
+            if (disabledMenuKeys.Contains(key))
+            {
+                return false;
+            }
+
             var e = new OnQueryMenuItemEnabled { Key = key, IsEnabled = true };
             Container.RaiseControlEvent(this, e);
             return !e.Handled || e.IsEnabled;
+        }
+
+        private bool IsMenuKeyEnabled(string key) => !disabledMenuKeys.Contains(key);
+
+        private void SetMenuKeysEnabled(bool enabled, params string[] keys)
+        {
+            foreach (var key in keys)
+            {
+                if (enabled)
+                {
+                    disabledMenuKeys.Remove(key);
+                }
+                else
+                {
+                    disabledMenuKeys.Add(key);
+                }
+
+                if (MenuItem.HasKey(key))
+                {
+                    MenuItem.get_Item(key).Enabled = enabled;
+                }
+            }
         }
 
         private void OnApplicationItemChanged(long itemId, BusinessObjectInfo boi)
@@ -595,6 +664,12 @@ namespace Nortavex.Controls.Calendar
             public int Preparation { get; set; }
 
             public int Postprocessing { get; set; }
+
+            /// <summary>The kind of preparation, shown with its minutes in the tooltip.</summary>
+            public string PreparationText { get; set; }
+
+            /// <summary>The kind of follow-up, shown with its minutes in the tooltip.</summary>
+            public string PostprocessingText { get; set; }
 
             public bool IsAllDay { get; set; }
 
@@ -799,6 +874,9 @@ namespace Nortavex.Controls.Calendar
             }
 
             public MenuBar ContextMenu { get; set; }
+
+            /// <summary>An item is selected (the menu offers its actions, not New).</summary>
+            public bool HasSelectedItem { get; set; }
         }
 
         public class OnFilterIDColumn : OnFilterIDColumnBase

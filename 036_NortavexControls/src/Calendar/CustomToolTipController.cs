@@ -68,14 +68,14 @@ namespace Nortavex.Controls.Calendar
       if (preparationMinute != 0)
       {
         // A zero preparation or follow-up time adds no line.
-        list.Add($"{preparationMinute} {TextSettings.Instance.Minutes}");
+        list.Add($"{preparationMinute} {TextSettings.Instance.Minutes} {sourceItem.PreparationText}".TrimEnd());
       }
 
       list.Add($"{startWorkTime:HH:mm}-{endWorkTime:HH:mm}");
 
       if (postprocessingMinute != 0)
       {
-        list.Add($"{postprocessingMinute} {TextSettings.Instance.Minutes}");
+        list.Add($"{postprocessingMinute} {TextSettings.Instance.Minutes} {sourceItem.PostprocessingText}".TrimEnd());
       }
 
       list.Add(sourceItem.PrefixText);
