@@ -417,7 +417,7 @@ Namespace Financials
       Private Function ValidateNumberOfDecimalPlaces(ByVal value As Decimal, ByVal propertyName As String, ByVal currencyCalculator As ICurrencyCalculator) As ValidationResult
         ' The value must already be rounded the way the currency requires. If the currency rounds
         ' to 2 decimals, 10.005 gives a nonzero Difference and fails.
-        Dim roundedAmount As AccountingAmount = currencyCalculator.RoundAccountingAmount(value, Me.CurrencyId)
+        Dim roundedAmount As Nortavex.Business.RoundedAmount = currencyCalculator.RoundAccountingAmount(value, Me.CurrencyId)
         If roundedAmount.Difference = 0 Then
           Return Nothing
         End If

@@ -608,7 +608,11 @@ namespace Nortavex.Controls.Calendar
         private void InitFilterToolbar()
         {
             FilterToolBar = (FilterToolbar)Application.Controls.CreateInstance("FilterToolbar", this);
-            FilterToolBar.SelectedFilterChanged += tb => LoadData(null);
+            FilterToolBar.SelectedFilterChanged += tb =>
+            {
+                Container.RaiseControlEvent(this, new OnFilterSelectionChanged());
+                LoadData(null);
+            };
             FilterToolBar.IgnoreRefresh = true;
             FilterToolBar.BorderStyle = ToolBarBorderStyle.Separator;
             FilterToolBar.Size = new Size(0, Application.CurrentStyle.Metrics.BarHeight);
@@ -877,6 +881,15 @@ namespace Nortavex.Controls.Calendar
 
             /// <summary>An item is selected (the menu offers its actions, not New).</summary>
             public bool HasSelectedItem { get; set; }
+        }
+
+        /// <summary>The filter bar's selection changed; the form may adjust it before the data is loaded again.</summary>
+        public class OnFilterSelectionChanged : ControlEventArg
+        {
+            public OnFilterSelectionChanged()
+                : base("OnFilterSelectionChanged")
+            {
+            }
         }
 
         public class OnFilterIDColumn : OnFilterIDColumnBase

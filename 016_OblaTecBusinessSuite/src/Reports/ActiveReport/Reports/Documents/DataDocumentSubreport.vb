@@ -20,7 +20,7 @@ Namespace Reports.ActiveReport.Reports.Documents
 
             ' With no rows, nothing is added, not even the extra columns.
             If TableDetail.RowCount = 0 Then Exit Sub
-            Dim lang As Language = Me.ReportEngine.Portal.User.CurrentLanguage
+            Dim lang As String = Me.ReportEngine.Portal.User.CurrentLanguage
             Dim sYes As String = Me.ReportEngine.GetCaptionByKey("R_Yes")
             Dim sNo As String = Me.ReportEngine.GetCaptionByKey("R_No")
             Dim bTmp, bAnswer As Boolean
