@@ -101,6 +101,15 @@ namespace GrapeCity.ActiveReports.Design
             IsDirty = false;
         }
 
+        /// <summary>Opens a layout that <see cref="SaveReport"/> wrote.</summary>
+        public void LoadReport(FileInfo file)
+        {
+            var r = new SectionReport();
+            using (var reader = System.Xml.XmlReader.Create(file.FullName)) r.LoadLayout(reader);
+            Report = r;
+            IsDirty = false;
+        }
+
         /// <summary>Writes the layout (sections and their controls) as XML.</summary>
         public void SaveReport(FileInfo file)
         {

@@ -29,6 +29,9 @@ namespace GrapeCity.ActiveReports
 
         /// <summary>Writes the layout (sections, controls and fields) as XML.</summary>
         public void SaveLayout(System.Xml.XmlWriter writer) => GrapeCity.ActiveReports.Design.ReportLayoutXml.Write(this, writer);
+
+        /// <summary>Reads a layout that <see cref="SaveLayout"/> wrote.</summary>
+        public void LoadLayout(System.Xml.XmlReader reader) => GrapeCity.ActiveReports.Design.ReportLayoutXml.Read(this, reader);
         public object DataSource { get; set; }
         public GrapeCity.ActiveReports.Document.SectionDocument Document { get; } = new GrapeCity.ActiveReports.Document.SectionDocument();
         public string Name { get; set; }

@@ -608,6 +608,7 @@ namespace Nortavex.Controls.Calendar
         private void InitFilterToolbar()
         {
             FilterToolBar = (FilterToolbar)Application.Controls.CreateInstance("FilterToolbar", this);
+            FilterToolBar.OnBeforeSelectionChange += FilterToolBarOnBeforeSelectionChange;
             FilterToolBar.SelectedFilterChanged += tb =>
             {
                 Container.RaiseControlEvent(this, new OnFilterSelectionChanged());
@@ -617,6 +618,16 @@ namespace Nortavex.Controls.Calendar
             FilterToolBar.BorderStyle = ToolBarBorderStyle.Separator;
             FilterToolBar.Size = new Size(0, Application.CurrentStyle.Metrics.BarHeight);
             FilterToolBar.Visible = false;
+        }
+
+        private void FilterToolBarOnBeforeSelectionChange(FilterToolbar tb, SimpleSQLFilter sf, ref bool cancel)
+        {
+            var e = new OnBeforeFilterSelectionChange { Filter = sf, Cancel = cancel };
+            Container.RaiseControlEvent(this, e);
+            if (e.Handled)
+            {
+                cancel = e.Cancel;
+            }
         }
 
         private void ConfigureToolbar()
@@ -884,12 +895,13 @@ namespace Nortavex.Controls.Calendar
         }
 
         /// <summary>The filter bar's selection changed; the form may adjust it before the data is loaded again.</summary>
-        public class OnFilterSelectionChanged : ControlEventArg
+        public class OnFilterSelectionChanged : OnFilterSelectionChangedBase
         {
-            public OnFilterSelectionChanged()
-                : base("OnFilterSelectionChanged")
-            {
-            }
+        }
+
+        /// <summary>A filter is about to leave the selection; a form that handles it may cancel that.</summary>
+        public class OnBeforeFilterSelectionChange : OnBeforeFilterSelectionChangeBase
+        {
         }
 
         public class OnFilterIDColumn : OnFilterIDColumnBase
