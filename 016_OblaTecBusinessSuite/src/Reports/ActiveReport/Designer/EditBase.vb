@@ -75,8 +75,8 @@ Namespace Reports.ActiveReport.Designer
         Protected Sub FillLayout()
             ' The edit style is forced before any container is added, so the inputs are created
             ' under it.
-            If Host.Style <> OblaTec.BW2Browser.Forms.StyleList.StyleEdit Then
-                Host.Style = OblaTec.BW2Browser.Forms.StyleList.StyleEdit
+            If Host.Style <> OblaTec.BW2Browser.Forms.FormHostStyle.Chain Then
+                Host.Style = OblaTec.BW2Browser.Forms.FormHostStyle.Chain
             End If
 
             Dim DataContainer As OblaTec.BW2Browser.Forms.Container = Nothing

@@ -73,7 +73,7 @@ Friend Class EditRTFBox
                     Case "BulletIndent" : m_Control.BulletIndent = CDec(sender.Value)
                     Case "AutoReplaceFields" : m_Control.AutoReplaceFields = sender.Value
                     Case "Caption" : m_Control.Text = sender.Value
-                    Case "AsText" : m_Designer.m_SpecialSettings.SetAdditionalPropertyValue(ReportType.RTFBox, m_Control.Name, sender, CInt(sender.Value))
+                    Case "AsText" : m_Designer.m_SpecialSettings.SetAdditionalPropertyValue(Designer.ReportType.RTFBox, m_Control.Name, sender, CInt(sender.Value))
                 End Select
                 MyBase.OnPropertyChanged(sender, OldValue)
             End If
