@@ -46,7 +46,7 @@ WHERE
     DBLength_Item_ID = {portal.User.ID} AND 
     DBLength_Length / 1000 > Personnel_ActivitiesQuota AND 
     Personnel_ActivitiesQuota <> 0 AND 
-    DBLength_Key = {(int)UserDBQuotaTypes.ActivitiesWithAttachments}
+    DBLength_Key = {(int)UserDBQuotaTypes.Activities}
 UNION
 SELECT DBLength_Item_ID, DBLength_Key, DBLength_Length, Personnel_DocumentsQuota AS DBQuota 
 FROM twofDBLengths
@@ -100,7 +100,7 @@ WHERE DBLength_Length / 1000 >= Team_ActivitiesQuota AND Team_ActivitiesQuota <>
                     var checkResult = new DBQuoteCheckInfo();
                     switch (quotaType)
                     {
-                        case UserDBQuotaTypes.ActivitiesWithAttachments:
+                        case UserDBQuotaTypes.Activities:
                             checkResult.Key = "UserDBQuotaActivitiesOverMax";
                             break;
 
