@@ -131,7 +131,7 @@ Namespace Cases
 								End If
 
 							End If
-							Properties("Case_Remarks").Value = FormattedTextConverter.ConvertToHtml(remarks, , , pictures)
+							Properties("Case_Remarks").Value = Nortavex.Controls.FormattedTextConverter.ConvertToHtml(remarks, Nothing, False, pictures)
 						End If
 					End If
 
@@ -1466,7 +1466,7 @@ AND WorkflowInstance_Status <> 2")
 
 			Private Shared Function GetStatusGuidFromBookmark(bookmark As BookmarkInfo) As List(Of String)
 				If bookmark Is Nothing Then Return New List(Of String)
-				Return New List(Of String)(bookmark.AdditionalInfo)
+				Return New List(Of String)(DirectCast(bookmark.AdditionalInfo, IEnumerable(Of String)))
 			End Function
 
 			Public ReadOnly Property StatusGuids As IEnumerable(Of String)
