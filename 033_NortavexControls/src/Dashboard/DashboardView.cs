@@ -51,7 +51,7 @@ namespace Nortavex.Controls.Dashboard
 			base.OnCreate();
 			// The definition property is registered before any load, since LoadDashboardDefinition
 			// writes into it.
-			base.Properties.Add("Dashboard_DefinitionXML", BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, serverOnly: true, PropertyInfo.ContentType.ctNormal);
+			base.Properties.Add("Dashboard_DefinitionXML", BusinessProperty.BusinessPropertyDataTypeEnum.tBytes, ListStrict: true, PropertyInfo.ContentType.ctNormal);
 			// An ID of zero is taken as a new, unsaved item, which has no default dashboard to
 			// load yet.
 			if (base.ID != 0)

@@ -1,4 +1,4 @@
-using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using OblaTec.BW2Browser.Infos;
 
 namespace OblaTec.BW2Browser.Controls.Design {
@@ -13,8 +13,8 @@ namespace OblaTec.BW2Browser.Controls.Design {
 		protected override void OnCreate() {
 			// Both properties share order 0, so their relative order in the designer is not fixed
 			// by this value.
-			Properties.Add(PIVOT_XML_SETTINGS_PROPERTY_NAME, BusinessPropertyDataTypeEnum.Xml, translatable: true, contentType: PropertyInfo.ContentType.RuleEditor, propOrder: 0);
-			Properties.Add(CONTAINER_HAS_TABS_PROPERTY_NAME, BusinessPropertyDataTypeEnum.YesNo, translatable: true, contentType: PropertyInfo.ContentType.RuleEditor, propOrder: 0);
+			Properties.Add(PIVOT_XML_SETTINGS_PROPERTY_NAME, BusinessPropertyDataTypeEnum.tString, ListStrict: true, ContentType: PropertyInfo.ContentType.ctNormal, MaxLength: 0);
+			Properties.Add(CONTAINER_HAS_TABS_PROPERTY_NAME, BusinessPropertyDataTypeEnum.tBoolean, ListStrict: true, ContentType: PropertyInfo.ContentType.ctNormal, MaxLength: 0);
 		}
 	}
 }

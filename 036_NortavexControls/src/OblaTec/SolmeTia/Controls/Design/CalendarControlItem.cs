@@ -12,9 +12,9 @@ namespace OblaTec.BW2Browser.Controls.Design
         {
             Properties.Add(
                 SHOW_DATE_NAVIGATOR_PROPERTY_NAME,
-                BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.efBool,
-                canEdit: true,
-                Infos.PropertyInfo.ContentType.Group, 0);
+                BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean,
+                ListStrict: true,
+                Infos.PropertyInfo.ContentType.ctNormal, 0);
         }
     }
 }
