@@ -29,14 +29,14 @@ public class AddPropertyToCacheStep : IBusinessObjectCustomizationStep, ICustomi
 
 	public bool CanApply(BusinessObjectBase businessObject)
 	{
-		// Caching a property is allowed only when the object tracks mutations with Events,
-		// EventsAndCache or EventsAndItemUpdate.
+		// Caching a property is allowed only when the object tracks mutations with Version,
+		// Mutation or Historize.
 		TrackMutationType trackMutationType = (TrackMutationType)(byte)((BusinessItem)businessObject).Properties["TrackMutations"].ValueAsInt32;
 		if (businessObject.PropertyExists(propertyName))
 		{
-			if (trackMutationType != TrackMutationType.EventsAndItemUpdate && trackMutationType != TrackMutationType.Events)
+			if (trackMutationType != TrackMutationType.Historize && trackMutationType != TrackMutationType.Version)
 			{
-				return trackMutationType == TrackMutationType.EventsAndCache;
+				return trackMutationType == TrackMutationType.Mutation;
 			}
 			return true;
 		}

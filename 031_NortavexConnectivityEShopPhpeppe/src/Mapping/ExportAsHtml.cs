@@ -6,7 +6,6 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
     using Nortavex.BW2Client.Extensions;
     using Nortavex.Controls;
     using Nortavex.Diagnostics.Extensions;
-    using Nortavex.Globalization;
 
     /// <summary>
     /// Exports a formatted-text source column converted to HTML.
@@ -30,7 +29,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
         protected void SetValue(string value, IShopData data)
         {
             if(value != null) {
-                var html = FormattedTextConverter.ConvertToHtml(value, null, true);
+                var html = Nortavex.Controls.FormattedTextConverter.ConvertToHtml(value, null, true);
                 data[ShopName] = html;
             }
             else {

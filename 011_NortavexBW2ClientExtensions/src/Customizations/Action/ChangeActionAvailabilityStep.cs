@@ -28,8 +28,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
         {
             // Record and request dialog availability cannot both be set; at most one of them is
             // allowed.
-            if (actionAvailability.HasFlag(ControlActionAvailability.AVAILABLE_IN_RECORD) 
-                && actionAvailability.HasFlag(ControlActionAvailability.AVAILABLE_IN_REQUEST_DIALOG))
+            if (actionAvailability.HasFlag(ControlActionAvailability.SingleSelect) 
+                && actionAvailability.HasFlag(ControlActionAvailability.MultipleSelect))
                     throw new ArgumentException("actionAvailability");
 
         }
@@ -37,8 +37,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
         private void AssertActionAvailabilityInRibbon(ControlActionAvailability actionAvailability)
         {
             // At least one ribbon flag, enabled or shown, must be set.
-            if (!actionAvailability.HasFlag(ControlActionAvailability.ENABLED_IN_RIBBON) 
-                && !actionAvailability.HasFlag(ControlActionAvailability.SHOW_IN_RIBBON))
+            if (!actionAvailability.HasFlag(ControlActionAvailability.ContextMenu) 
+                && !actionAvailability.HasFlag(ControlActionAvailability.Ribbon))
                     throw new ArgumentException("actionAvailability");
         }
         public long Id { get; }
@@ -73,8 +73,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
         {
             // Reports record availability first; the constructor keeps both flags from being set
             // together.
-            if (this.actionAvailability.HasFlag(ControlActionAvailability.AVAILABLE_IN_RECORD)) return ControlActionAvailability.AVAILABLE_IN_RECORD.ToString();
-            if (this.actionAvailability.HasFlag(ControlActionAvailability.AVAILABLE_IN_REQUEST_DIALOG)) return ControlActionAvailability.AVAILABLE_IN_REQUEST_DIALOG.ToString();
+            if (this.actionAvailability.HasFlag(ControlActionAvailability.SingleSelect)) return ControlActionAvailability.SingleSelect.ToString();
+            if (this.actionAvailability.HasFlag(ControlActionAvailability.MultipleSelect)) return ControlActionAvailability.MultipleSelect.ToString();
             return "Not available";
         }
 
@@ -83,11 +83,11 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
             // Joins the ribbon flags with " and "; the constructor guarantees that at least one is
             // present.
             string description = string.Empty;
-            if (this.actionAvailability.HasFlag(ControlActionAvailability.ENABLED_IN_RIBBON)) description += ControlActionAvailability.ENABLED_IN_RIBBON.ToString();
-            if (this.actionAvailability.HasFlag(ControlActionAvailability.SHOW_IN_RIBBON))
+            if (this.actionAvailability.HasFlag(ControlActionAvailability.ContextMenu)) description += ControlActionAvailability.ContextMenu.ToString();
+            if (this.actionAvailability.HasFlag(ControlActionAvailability.Ribbon))
             {
                 if (!string.IsNullOrEmpty(description)) description += " and ";
-                description += ControlActionAvailability.SHOW_IN_RIBBON.ToString();
+                description += ControlActionAvailability.Ribbon.ToString();
             }
             return description;
         }

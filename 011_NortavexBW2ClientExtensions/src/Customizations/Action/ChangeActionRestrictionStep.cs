@@ -22,8 +22,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action
 
         public ChangeActionRestrictionStep(long businessObjectId, string key, string sqlRestriction, ActionInfo.ActionRestrictionStyle sqlRestrictionStyle) : this(businessObjectId, key, sqlRestriction)
         {
-            // OVERRIDE is not accepted as a style for this step.
-            if (sqlRestrictionStyle == ActionInfo.ActionRestrictionStyle.OVERRIDE)
+            // None is not accepted as a style for this step.
+            if (sqlRestrictionStyle == ActionInfo.ActionRestrictionStyle.None)
                 throw new System.ArgumentException("sqlRestrictionStyle");
 
             this.sqlRestrictionStyle = sqlRestrictionStyle;
