@@ -13,8 +13,9 @@ namespace Nortavex.Previews.Models
 
         public ViewGridColumnDateFilterInfo()
         {
-            // By default the filter offers range, start and finish choices; XML can override this.
-            this.Options = DateFilterOptions.Range | DateFilterOptions.Start | DateFilterOptions.Finish;
+            // By default the filter offers the interval (its start and finish dates); XML can
+            // override this.
+            this.Options = DateFilterOptions.Interval;
         }
     }
 }
