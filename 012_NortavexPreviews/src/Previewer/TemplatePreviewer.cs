@@ -65,7 +65,7 @@ namespace Nortavex.Previews.Previewer
                 templateLayoutSource = this.ApplyTransformation(templateLayoutSource, ViewType.TransformationInfo.OuterXml);
             }
 
-            TemplateLayoutInfo templateLayoutInfo = XMLHelper.Deserialize<TemplateLayoutInfo>(templateLayoutSource);
+            TemplateLayoutInfo templateLayoutInfo = XmlSerializationExtensions.Deserialize<TemplateLayoutInfo>(templateLayoutSource);
             // The factory is keyed by the simple class name of the deserialized view type.
             previewer = previewerFactory(templateLayoutInfo.ViewType.GetType().Name);
 
