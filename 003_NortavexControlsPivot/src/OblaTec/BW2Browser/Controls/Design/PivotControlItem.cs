@@ -11,8 +11,7 @@ namespace OblaTec.BW2Browser.Controls.Design {
 		public const string CONTAINER_HAS_TABS_PROPERTY_NAME = "ContainerHasTabs";
 
 		protected override void OnCreate() {
-			// Both properties share order 0, so their relative order in the designer is not fixed
-			// by this value.
+			// MaxLength 0 sets no length limit.
 			Properties.Add(PIVOT_XML_SETTINGS_PROPERTY_NAME, BusinessPropertyDataTypeEnum.tString, ListStrict: true, ContentType: PropertyInfo.ContentType.ctNormal, MaxLength: 0);
 			Properties.Add(CONTAINER_HAS_TABS_PROPERTY_NAME, BusinessPropertyDataTypeEnum.tBoolean, ListStrict: true, ContentType: PropertyInfo.ContentType.ctNormal, MaxLength: 0);
 		}
