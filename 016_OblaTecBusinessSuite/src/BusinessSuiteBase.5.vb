@@ -171,7 +171,7 @@ Partial Public Class BusinessSuiteBase
                 ' The override setting record is queued only on the first save, into the same
                 ' DBScript as the item itself.
                 If Me.ID = 0 Then
-                    Dim BusinessObjectSetting_Overridden As OblaTec.BW2Browser.BusinessObjects.BusinessItem = MyBase.CreateItem(OblaTec.BW2Browser.BusinessObjects.Constants.BusinessObjects.BusinessObjectSetting.Guid, True)
+                    Dim BusinessObjectSetting_Overridden As OblaTec.BW2Browser.BusinessObjects.BusinessItem = MyBase.CreateItem("ffa6e226-5ddb-498c-94c7-c123e4fe352f", True)
                     BusinessObjectSetting_Overridden.Properties("BusinessObjectSetting_BusinessObject_Guid").Value = Me.BusinessObject.GUID
                     BusinessObjectSetting_Overridden.Properties("BusinessObjectSetting_Item_Guid").Value = Me.GUID
                     BusinessObjectSetting_Overridden.Properties("BusinessObjectSetting_Overridden").Value = True

@@ -281,8 +281,7 @@ Partial Public Class BusinessSuiteBase
                 Case "FR" : lng = 3 'French
                 Case "IT" : lng = 5 'Italian
             End Select
-            Dim columnType = CType(Portal.Cache.GetItemText(lng, "[{Dimension_Name}]"), Cache.Enumerations.DimensionEnumeration)
-            Country = Portal.Cache.GetItemText(columnType, prop, "Medium")
+            Country = Portal.Cache.GetItemText(CInt(lng), prop, "Medium")
             ' Upper-casing with the invariant culture keeps the result independent of the thread
             ' culture, for example the Turkish dotted and dotless i.
             If Country <> "" Then Country = Country.ToUpper(CultureInfo.InvariantCulture)

@@ -109,9 +109,9 @@ Namespace Activities
 						' Text mode inserts the HTML through InsertText, and HTML mode inserts it
 						' at the cursor. Any other mode inserts nothing.
 						If htmlEditor.Mode = Nortavex.Controls.HTMLTextEditorControl.ControlMode.SourceEditor Then
-							htmlEditor.InsertText(externalInput.GetHtml(InputFormat.EventDetails))
+							htmlEditor.InsertText(externalInput.GetHtml(0))
 						ElseIf htmlEditor.Mode = Nortavex.Controls.HTMLTextEditorControl.ControlMode.Editor Then
-							htmlEditor.InsertHTML(externalInput.GetHtml(InputFormat.EventDetails), Nortavex.Controls.HTMLTextEditorControl.InsertPosition.Current)
+							htmlEditor.InsertHTML(externalInput.GetHtml(0), Nortavex.Controls.HTMLTextEditorControl.InsertPosition.Current)
 						End If
 					End If
 				End If

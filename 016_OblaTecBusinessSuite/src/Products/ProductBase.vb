@@ -1450,7 +1450,7 @@ WHERE
                 DBS.AddCommitAllTransactionsOnExecute()
 
                 ' SortOrder Ermittlung.
-                hlh.OrderStyle = BW2Browser.Tools.TableUtilities.LevelOrder.OrderStyle.InDB
+                hlh.OrderStyle = BW2Browser.Tools.TableUtilities.LevelOrder.OrderStyle.ResetOrder
 
                 ' Alternative Orderfield (first level)"
                 hlh.AddAlternativeOrderTable(Portal.GetItemIDbyGUID("959e06f0-d48b-4da1-aeb6-d024d1756f22"), "terpItemsAttributes", "ItemAttribute_ID", "ItemAttribute_SortOrder")

@@ -27,7 +27,7 @@ Namespace SalesPurchaseBase.Documents
 		<CallableAction(CallableActionMode.SharedAction)>
 		Public Shared Async Sub SendAsLinkByEmailService(ByVal aci As ActionCallerInfo)
 			RunAsBackgroundProcessAsync(aci, Async Function(document As DocumentBase) As Task
-												 GenerateAndSendPublicLinkByEmail(document, DocumentPublicLinkService.DocumentTransferMethod.Email)
+												 Await Nortavex.Business.Common.ItemEmails.BusinessItemEmailServiceSelector.TryGetService(document.UniqueId).CreateEmailAccordingToMode(New Nortavex.Business.Common.ItemEmails.BusinessItemEmailCommand() With {.EmailType = Nortavex.Business.Common.ItemEmails.BusinessItemEmailType.WebLink, .UniqueId = document.UniqueId})
 											 End Function)
 		End Sub
 

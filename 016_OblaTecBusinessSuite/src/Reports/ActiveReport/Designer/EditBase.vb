@@ -137,9 +137,13 @@ Namespace Reports.ActiveReport.Designer
                 i = Me.AddInput(GeneralContainer, New Point(GeneralContainer.LeftBorder, y), New Size(lcwOther, lcy), "Width", "Size.Width", lcwCaption, laLeft, tab)
                 y += i.Size.Height + 2
                 tab += 1
-                ' Height is the last row on this tab, so y is not advanced afterwards.
+                ' Height is the last base row on this tab; the row below it is kept for the caption
+                ' input a subclass asks for (ConfigureCaptionControl).
                 i = Me.AddInput(GeneralContainer, New Point(GeneralContainer.LeftBorder, y), New Size(lcwOther, lcy), "Height", "Size.Height", lcwCaption, laLeft, tab)
                 tab += 1
+                m_GeneralContainer = GeneralContainer
+                m_CaptionRow = New Rectangle(GeneralContainer.LeftBorder, y + i.Size.Height + 2, lcwInout, lcy)
+                m_CaptionTab = tab
 
                 'Tab2
                 If Not m_Type = Type.Mixed AndAlso Not m_Type = Type.SpecialControl Then
@@ -186,6 +190,22 @@ Namespace Reports.ActiveReport.Designer
                 If DataContainer IsNot Nothing Then DataContainer.InhibitSetHeight = False
             End Try
 
+            Host.Recalculate()
+        End Sub
+
+        Private m_GeneralContainer As OblaTec.BW2Browser.Forms.Container
+        Private m_CaptionRow As Rectangle
+        Private m_CaptionTab As Integer
+        Private m_CaptionInput As OblaTec.BW2Browser.Controls.InputControl
+
+        ''' <summary>
+        ''' Adds the input of the control's caption property to the general tab, in the row below
+        ''' Height. Subclasses call it after every layout; the input is added once, after the base
+        ''' layout has built the tab.
+        ''' </summary>
+        Protected Sub ConfigureCaptionControl(PropertyName As String)
+            If m_GeneralContainer Is Nothing OrElse m_CaptionInput IsNot Nothing Then Return
+            m_CaptionInput = Me.AddInput(m_GeneralContainer, m_CaptionRow.Location, m_CaptionRow.Size, PropertyName, PropertyName, 90, New OblaTec.BW2Browser.Forms.Anchor(True, False, True, False), m_CaptionTab)
             Host.Recalculate()
         End Sub
 

@@ -49,7 +49,7 @@ Namespace Reports.ActiveReport.Reports.Financials
         End Sub
 
         Protected Overrides Sub OnAfterGetData()
-            If TableDetail Is Nothing OrElse Not TableDetail.ClientConnected Then Exit Sub
+            If TableDetail Is Nothing Then Exit Sub
 
             If Not TableMaster.Columns.Exists("Runtime_Account_Chart_Name") Then TableMaster.Columns.Add("Runtime_Account_Chart_Name", DataTypeEnum.tString)
             If Not TableMaster.Columns.Exists("Runtime_Account_Company_Name") Then TableMaster.Columns.Add("Runtime_Account_Company_Name", DataTypeEnum.tString)

@@ -1,0 +1,68 @@
+Imports OblaTec.BW2Browser
+Imports OblaTec.BW2Browser.BusinessObjects
+Imports OblaTec.BW2Browser.Tools
+
+Namespace Recurrences
+    ''' <summary>
+    ''' Block dates: the original dates of a recurrence whose occurrence was moved or deleted, so
+    ''' the calendar does not show the recurrence on them. They are rows of the table with the
+    ''' prefix BlockDate_ (BlockDate_Date, the recurrence in BlockDate_Recurrence_ID). The tree
+    ''' names neither the table nor the recurrence column; the table is looked up by its prefix in
+    ''' the configuration, and without it the queries return no rows.
+    ''' </summary>
+    Public Class RecurrenceBlockDatesService
+        Private Const TablePrefix As String = "BlockDate_"
+        Private Const RecurrenceColumn As String = "BlockDate_Recurrence_ID"
+        Private Const DateColumn As String = "BlockDate_Date"
+        Private ReadOnly m_Portal As Portal
+
+        Public Sub New(portal As Portal)
+            m_Portal = portal
+        End Sub
+
+        ''' <summary>
+        ''' The block dates from StartDate up to the end of EndDate of every recurrence, the
+        ''' recurrence under idColumn. selectName names the script's recurrence select the rows
+        ''' belong to; the rows are matched to it by that column.
+        ''' </summary>
+        Public Function GetRecurrenceBlockDatesQuerySql(StartDate As Date, EndDate As Date, selectName As String, idColumn As String) As String
+            Return GetQuery(StartDate, EndDate, idColumn, "")
+        End Function
+
+        ''' <summary>
+        ''' As GetRecurrenceBlockDatesQuerySql, for the recurrences (terpRecurrences) that meet
+        ''' recurrenceCondition.
+        ''' </summary>
+        Public Function GetRecurrenceBlockDatesQuerySqlByRecurrenceCondition(StartDate As Date, EndDate As Date, recurrenceCondition As String) As String
+            Return GetQuery(StartDate, EndDate, "Recurrence_ID", " AND " & RecurrenceColumn & " IN (SELECT Recurrence_ID FROM terpRecurrences WHERE " & recurrenceCondition & ")")
+        End Function
+
+        Private Function GetQuery(StartDate As Date, EndDate As Date, idColumn As String, restriction As String) As String
+            Dim table As String = m_Portal.ConfigurationInfo.GetTableFromPrefix(TablePrefix)
+            If String.IsNullOrEmpty(table) Then
+                Return "SELECT 0 AS " & idColumn & ", NULL AS " & DateColumn & " WHERE 1=0"
+            End If
+            Return "SELECT " & RecurrenceColumn & " AS " & idColumn & ", " & DateColumn & " FROM " & table &
+                " WHERE " & DateColumn & " >= " & BusinessProperty.GetTimeStamp(StartDate.Date, DateFormat.GeneralDate) &
+                " AND " & DateColumn & " < " & BusinessProperty.GetTimeStamp(EndDate.Date.AddDays(1), DateFormat.GeneralDate) & restriction
+        End Function
+
+        ''' <summary>
+        ''' The dates (without time) of a block-dates result by recurrence ID (its first column).
+        ''' </summary>
+        Public Function LoadBlockedDates(blockDates As Table) As Dictionary(Of Long, HashSet(Of Date))
+            Dim result As New Dictionary(Of Long, HashSet(Of Date))
+            If blockDates Is Nothing Then Return result
+            For i As Integer = 0 To blockDates.RowCount - 1
+                Dim recurrenceId As Long = blockDates.GetValueAsInt64(i, 0)
+                Dim dates As HashSet(Of Date) = Nothing
+                If Not result.TryGetValue(recurrenceId, dates) Then
+                    dates = New HashSet(Of Date)
+                    result.Add(recurrenceId, dates)
+                End If
+                dates.Add(blockDates.GetValueAsDateTime(i, 1).Date)
+            Next
+            Return result
+        End Function
+    End Class
+End Namespace
