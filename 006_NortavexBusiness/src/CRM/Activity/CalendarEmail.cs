@@ -555,7 +555,7 @@ namespace Nortavex.Business.CRM.Activity
 			appointment.Properties[TokenProperties.Activity.Subject].Value =
 				this.Properties[TokenProperties.Activity.Subject].Value;
 			appointment.Properties[TokenProperties.Activity.Remarks].Value =
-				FormattedTextConverter.ConvertHtmlToRtf(this.Properties[TokenProperties.Activity.Remarks].ValueAsString, this.Pictures);
+				Nortavex.Controls.FormattedTextConverter.ConvertHtmlToRtf(this.Properties[TokenProperties.Activity.Remarks].ValueAsString, this.Pictures);
 
 			//enumerations, activity type and icon must be set based on conditions
 			appointment.Properties[TokenProperties.Activity.AssignedTo_Personnel_ID].Value = this.Portal.User.ID;
@@ -602,7 +602,7 @@ namespace Nortavex.Business.CRM.Activity
 				this.Properties[TokenProperties.Activity.Subject].Value;
 
 			recurrence.Properties[CommonProperties.Recurrence_Remarks].Value =
-				FormattedTextConverter.ConvertHtmlToRtf(
+				Nortavex.Controls.FormattedTextConverter.ConvertHtmlToRtf(
 					this.Properties[TokenProperties.Activity.Remarks].ValueAsString, this.Pictures);
 
 			recurrence.Properties[CommonProperties.Recurrence_Personnel_ID].Value = this.Portal.User.ID;

@@ -739,7 +739,7 @@ WHERE Activity_ID = {attendee.UniqueId.Id}";
                 TimeZoneName = appointmentData.TimeZoneName,
                 Location = appointmentData.Location,
                 Subject = appointmentData.Subject,
-                Remarks = FormattedTextConverter.ConvertRtfToPlainText(remarks),
+                Remarks = Nortavex.Controls.FormattedTextConverter.ConvertRtfToPlainText(remarks),
                 Organizer = appointmentData.Organizer,
                 Attendees = attendees.Where(x => x.UniqueId != x.MasterUniqueId).ToList(),
             };

@@ -39,7 +39,7 @@ namespace Nortavex.Business.Common.UserNotifications {
 			// The subject is the text of the commented item, and the body is the author's name
 			// followed by the comment converted from RTF to plain text.
 			string subject = BusinessItemTextService.GetText(item.Properties["Comment_Item_ID"].ValueAsInt64, ItemCacheFormat.Medium);
-			string message = item.Portal.Cache.GetItemTextMedium(authorId) + "\r\n" + FormattedTextConverter.ConvertRtfToPlainText(text, false);
+			string message = item.Portal.Cache.GetItemTextMedium(authorId) + "\r\n" + Nortavex.Controls.FormattedTextConverter.ConvertRtfToPlainText(text, false);
 			var notificationParameters = new NotificationParameters(item.UniqueId, subject, message);
 
 			foreach (var r in recipientIds) {
@@ -80,7 +80,7 @@ WHERE ct.Comment_Parent_Comment_ID IS NULL";
 			if(string.IsNullOrEmpty(text))
 				return Enumerable.Empty<long>();
 
-			var links = FormattedTextConverter.GetBusinessItemLinks(text);
+			var links = Nortavex.Controls.FormattedTextConverter.GetBusinessItemLinks(text);
 			links = links.Where(link => link.Boid == Constants.Organization.Objects.Employee.Id || link.Boid == Constants.Accounts.Objects.ExternalEmployee.Id).ToList();
 			if(!links.Any())
 				return Enumerable.Empty<long>();

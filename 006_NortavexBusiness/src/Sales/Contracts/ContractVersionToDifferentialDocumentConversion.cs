@@ -1,6 +1,7 @@
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Sales.Documents;
 using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
+using DocumentBase = OblaTec.BusinessSuite.Sales.Documents.DocumentBase;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;

@@ -6,6 +6,7 @@ namespace Nortavex.Business.Sales.ItemEmails
     using OblaTec.BusinessSuite.Sales.Documents;
     using OblaTec.BusinessSuite.Reports;
     using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
+    using DocumentBase = OblaTec.BusinessSuite.Sales.Documents.DocumentBase;
     using OblaTec.BW2Browser;
     using OblaTec.BW2Browser.Database;
     using Nortavex.Diagnostics.Extensions;

@@ -9,6 +9,7 @@ namespace Nortavex.Business.Sales.ItemEmails
     using Nortavex.Controls;
     using OblaTec.BusinessSuite.Sales.Documents;
     using OblaTec.BusinessSuite.SalesPurchaseBase.Documents;
+    using DocumentBase = OblaTec.BusinessSuite.Sales.Documents.DocumentBase;
     using OblaTec.BW2Browser;
     using Nortavex.ObjectModel;
     using Nortavex.Utils;

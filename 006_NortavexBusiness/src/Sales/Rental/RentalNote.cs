@@ -8,6 +8,7 @@ using OblaTec.BusinessSuite.Documents;
 using OblaTec.BusinessSuite.Products;
 using OblaTec.BusinessSuite.Sales.Documents;
 using OblaTec.BusinessSuite.Sales.Documents.Items;
+using DocumentBase = OblaTec.BusinessSuite.Sales.Documents.DocumentBase;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;

@@ -11,6 +11,8 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using SalesPurchaseDocumentBase = OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase;
+using DocumentBase = OblaTec.BusinessSuite.Sales.Documents.DocumentBase;
+using Order = OblaTec.BusinessSuite.Purchase.Documents.Order;
 
 namespace Nortavex.Business.SalesPurchase.PurchaseOrderConversion
 {

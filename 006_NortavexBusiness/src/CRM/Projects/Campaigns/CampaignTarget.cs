@@ -609,7 +609,7 @@ VALUES ({(targetId.Id == 0 ? ResolveID.GetResolverString(dbs, targetId.Guid) : t
                 Email = targetData.Email,
                 SubscriptionType = campaignData.SubscriptionType,
                 CampaignName = campaignData.Name,
-                CampaignDescription = FormattedTextConverter.ConvertRtfToPlainText(campaignData.Remarks, false)
+                CampaignDescription = Nortavex.Controls.FormattedTextConverter.ConvertRtfToPlainText(campaignData.Remarks, false)
             };
 
             var service = ContainerFactory.GetItem<ICampaignTargetEventService>();
