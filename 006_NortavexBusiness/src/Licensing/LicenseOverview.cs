@@ -1,5 +1,6 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
+using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
@@ -69,15 +70,15 @@ namespace Nortavex.Business.Licensing {
         }
 
         private void InitContractIdProperties() {
-            Properties.Add("Runtime_ActiveContract_ID", BusinessPropertyDataTypeEnum.Int64);
-            Properties.Add("Runtime_InProcessContract_ID", BusinessPropertyDataTypeEnum.Int64);
-            Properties.Add("Runtime_ReleasedContract_ID", BusinessPropertyDataTypeEnum.Int64);
-            Properties.Add("Runtime_WaitingContract_ID", BusinessPropertyDataTypeEnum.Int64);
+            Properties.Add("Runtime_ActiveContract_ID", BusinessPropertyDataTypeEnum.tInteger);
+            Properties.Add("Runtime_InProcessContract_ID", BusinessPropertyDataTypeEnum.tInteger);
+            Properties.Add("Runtime_ReleasedContract_ID", BusinessPropertyDataTypeEnum.tInteger);
+            Properties.Add("Runtime_WaitingContract_ID", BusinessPropertyDataTypeEnum.tInteger);
 
-            Properties.Add("Runtime_ActiveContract_Currency", BusinessPropertyDataTypeEnum.String);
-            Properties.Add("Runtime_ContractRequest_Currency", BusinessPropertyDataTypeEnum.String);
-            Properties.Add("Runtime_ActiveContract_TotalAmount", BusinessPropertyDataTypeEnum.Decimal);
-            Properties.Add("Runtime_ContractRequest_TotalAmount", BusinessPropertyDataTypeEnum.Decimal);
+            Properties.Add("Runtime_ActiveContract_Currency", BusinessPropertyDataTypeEnum.tString);
+            Properties.Add("Runtime_ContractRequest_Currency", BusinessPropertyDataTypeEnum.tString);
+            Properties.Add("Runtime_ActiveContract_TotalAmount", BusinessPropertyDataTypeEnum.tDecimal);
+            Properties.Add("Runtime_ContractRequest_TotalAmount", BusinessPropertyDataTypeEnum.tDecimal);
 
             UpdateContractIdsAndAmounts();
         }
@@ -96,48 +97,48 @@ namespace Nortavex.Business.Licensing {
         private void InitCurrentLicenseKeyInfo() {
             LicenseInfo info = ClientLicenseChecker.Instance.LicenseInfo;
 
-            Properties.Add("Runtime_Licence_PortalGuid", BusinessPropertyDataTypeEnum.String);
+            Properties.Add("Runtime_Licence_PortalGuid", BusinessPropertyDataTypeEnum.tString);
             Properties["Runtime_Licence_PortalGuid"].Value = info.LicensePortalGuid.ToString();
 
-            Properties.Add("Runtime_Licence_MacAddress", BusinessPropertyDataTypeEnum.String);
+            Properties.Add("Runtime_Licence_MacAddress", BusinessPropertyDataTypeEnum.tString);
             Properties["Runtime_Licence_MacAddress"].Value = info.LicenseMacAddress;
 
-            Properties.Add("Runtime_Licence_ValidFrom", BusinessPropertyDataTypeEnum.Date);
+            Properties.Add("Runtime_Licence_ValidFrom", BusinessPropertyDataTypeEnum.tDate);
             Properties["Runtime_Licence_ValidFrom"].Value = info.ValidFrom;
 
-            Properties.Add("Runtime_Licence_ValidTo", BusinessPropertyDataTypeEnum.Date);
+            Properties.Add("Runtime_Licence_ValidTo", BusinessPropertyDataTypeEnum.tDate);
             Properties["Runtime_Licence_ValidTo"].Value = info.ValidTo;
 
-            Properties.Add("Runtime_Licence_GracePeriod", BusinessPropertyDataTypeEnum.Int32);
+            Properties.Add("Runtime_Licence_GracePeriod", BusinessPropertyDataTypeEnum.tInteger);
             Properties["Runtime_Licence_GracePeriod"].Value = info.GracePeriodDays;
-            Properties.Add("Runtime_Licence_Description", BusinessPropertyDataTypeEnum.String);
+            Properties.Add("Runtime_Licence_Description", BusinessPropertyDataTypeEnum.tString);
             Properties["Runtime_Licence_Description"].Value = info.Description;
 
-            Properties.Add("Runtime_Licence_Version", BusinessPropertyDataTypeEnum.String);
+            Properties.Add("Runtime_Licence_Version", BusinessPropertyDataTypeEnum.tString);
             Properties["Runtime_Licence_Version"].Value = info.Version;
 
             // Added without a value. Nothing shown here ever fills it, and the same holds for
             // DatabaseQuotaState below.
-            Properties.Add("Runtime_Licence_State", BusinessPropertyDataTypeEnum.String);
+            Properties.Add("Runtime_Licence_State", BusinessPropertyDataTypeEnum.tString);
 
-            Properties.Add("Runtime_Licence_DatabaseQuota", BusinessPropertyDataTypeEnum.Int32);
+            Properties.Add("Runtime_Licence_DatabaseQuota", BusinessPropertyDataTypeEnum.tInteger);
             Properties["Runtime_Licence_DatabaseQuota"].Value = info.DatabaseQuota;
 
-            Properties.Add("Runtime_Licence_DatabaseGraceQuota", BusinessPropertyDataTypeEnum.Int32);
+            Properties.Add("Runtime_Licence_DatabaseGraceQuota", BusinessPropertyDataTypeEnum.tInteger);
             Properties["Runtime_Licence_DatabaseGraceQuota"].Value = info.DatabaseGraceQuota;
 
-            Properties.Add("Runtime_Licence_DatabaseQuotaState", BusinessPropertyDataTypeEnum.String);
+            Properties.Add("Runtime_Licence_DatabaseQuotaState", BusinessPropertyDataTypeEnum.tString);
 
-            Properties.Add("Runtime_Licence_DevelopmentAllowed", BusinessPropertyDataTypeEnum.Bool);
+            Properties.Add("Runtime_Licence_DevelopmentAllowed", BusinessPropertyDataTypeEnum.tBoolean);
             Properties["Runtime_Licence_DevelopmentAllowed"].Value = info.DevelopmentAllowed;
 
-            Properties.Add("Runtime_PortalInfo_PortalGuid", BusinessPropertyDataTypeEnum.String);
+            Properties.Add("Runtime_PortalInfo_PortalGuid", BusinessPropertyDataTypeEnum.tString);
             Properties["Runtime_PortalInfo_PortalGuid"].Value = Portal.GUID;
 
-            Properties.Add("Runtime_PortalInfo_MacAddress", BusinessPropertyDataTypeEnum.String);
+            Properties.Add("Runtime_PortalInfo_MacAddress", BusinessPropertyDataTypeEnum.tString);
             Properties["Runtime_PortalInfo_MacAddress"].Value = info.ServerMacAddress;
 
-            Properties.Add("Runtime_PortalInfo_Name", BusinessPropertyDataTypeEnum.String);
+            Properties.Add("Runtime_PortalInfo_Name", BusinessPropertyDataTypeEnum.tString);
             // The portal name is the one shown property that is saveable. Setting OriginalValue
             // equal to Value makes it start out unmodified.
             Properties["Runtime_PortalInfo_Name"].MustNotSave = false;

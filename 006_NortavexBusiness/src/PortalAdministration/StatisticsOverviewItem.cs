@@ -51,10 +51,10 @@ namespace Nortavex.Business.PortalAdministration
             concurentUsersPeriodFilterDic.Add(PeriodMode.TwentyFourHours, " ServerStatistic_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(yesterday, DateFormat.LongDate) + " and ServerStatistic_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(now, DateFormat.LongDate));
             // The sixty-day window uses date-only timestamps from today, so today's rows later
             // than midnight fall outside the upper bound.
-            concurentUsersPeriodFilterDic.Add(PeriodMode.SixtyDaysInDays, " ServerStatistic_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(todayMinus60Days, DateFormat.ShortDate) + " and ServerStatistic_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(today, DateFormat.ShortDate));
+            concurentUsersPeriodFilterDic.Add(PeriodMode.SixtyDays, " ServerStatistic_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(todayMinus60Days, DateFormat.ShortDate) + " and ServerStatistic_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(today, DateFormat.ShortDate));
 
             latencyPeriodFilterDic.Add(PeriodMode.TwentyFourHours, " ConnectionLatency_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(yesterday, DateFormat.LongDate) + " and ConnectionLatency_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(now, DateFormat.LongDate));
-            latencyPeriodFilterDic.Add(PeriodMode.SixtyDaysInDays, " ConnectionLatency_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(todayMinus60Days, DateFormat.ShortDate) + " and ConnectionLatency_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(today, DateFormat.ShortDate));
+            latencyPeriodFilterDic.Add(PeriodMode.SixtyDays, " ConnectionLatency_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(todayMinus60Days, DateFormat.ShortDate) + " and ConnectionLatency_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(today, DateFormat.ShortDate));
 
             widget.Init(new StatisticsViewInfo
             {
@@ -75,7 +75,7 @@ namespace Nortavex.Business.PortalAdministration
                             {
                                 new PeriodListItem
                                 {
-                                    Mode = PeriodMode.SixtyDaysInDays,
+                                    Mode = PeriodMode.SixtyDays,
                                     ItemCaption = Portal.Translation.GetTranslationText("StatisticsViewInfo.PeriodMode.SixtyDays")
                                 },
                                 new PeriodListItem

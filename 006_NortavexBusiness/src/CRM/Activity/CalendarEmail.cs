@@ -541,7 +541,7 @@ namespace Nortavex.Business.CRM.Activity
 		/// Parameter value could be {null}.</param>
 		private void CreateAppointment(CalendarInvitationParticipantStatus partStatus, string customText)
 		{
-			Appointment appointment = (Appointment)this.CreateItem(Activities.Objects.Appointment.Guid, false);
+			Appointment appointment = (Appointment)this.CreateItem(Constants.Activities.Objects.Appointment.Guid, false);
 
 			appointment.Properties[TokenProperties.Activity.Location].Value = 
 				this.Properties[CommonProperties.CalendarMail_Location].Value;
@@ -588,7 +588,7 @@ namespace Nortavex.Business.CRM.Activity
 		private void CreateRecurrence(CalendarInvitationParticipantStatus partStatus, string customText)
 		{
 			RecurrenceAppointment recurrence =
-				(RecurrenceAppointment)CreateItem(Activities.Objects.AppointmentRecurrence.Guid, false);
+				(RecurrenceAppointment)CreateItem(Constants.Activities.Objects.AppointmentRecurrence.Guid, false);
 
 			//all calculated on the pattern Load event
 			recurrence.RecurrencePattern = RecurrencePattern;
@@ -693,7 +693,7 @@ namespace Nortavex.Business.CRM.Activity
 					ItemUniqueId.Empty,
 					new ItemUniqueId(this.Properties[TokenProperties.Activity.AssignedTo_Personnel_ID].ValueAsInt64, Organization.Objects.Employee.Id),
 					email,
-					Activities.Dimensions.AppointmentInvitationStatusDeclined.Id);
+					Constants.Activities.Dimensions.AppointmentInvitationStatusDeclined.Id);
 
 				var attendeeEventAppointmentData = AttendeeEventAppointmentData.Create(this, ContainerFactory.GetItem<ITimeService>());
 
@@ -741,7 +741,7 @@ namespace Nortavex.Business.CRM.Activity
 
 		bool IAppointmentAttendeeEventSource.AffectsExistingAttendees => true;
 
-		bool IAppointmentAttendeeEventSource.IsPublic => this.Properties["Activity_Private_Dimension_ID"].ValueAsInt64 == Common.Dimensions.SecurityPublic.Id; 
+		bool IAppointmentAttendeeEventSource.IsPublic => this.Properties["Activity_Private_Dimension_ID"].ValueAsInt64 == Constants.Common.Dimensions.SecurityPublic.Id; 
 
 		#endregion
 
@@ -829,7 +829,7 @@ namespace Nortavex.Business.CRM.Activity
 			// ID 0 together with the inbox icon means an incoming mail being saved for the first
 			// time, so a reply updates the attendee status only once.
 			if (this.ID == 0 && 
-				iconId == Activities.Dimensions.EmailIconInbox.Id)
+				iconId == Constants.Activities.Dimensions.EmailIconInbox.Id)
 			{
 				UpdateInvitationStatusByReplyToDBScript(dbs);
 			}
@@ -838,8 +838,8 @@ namespace Nortavex.Business.CRM.Activity
 			// received mails may list several recipients.
 			if (this.Properties[TokenProperties.Activity.To].HasChanged)
 			{
-				if (iconId == Activities.Dimensions.EmailIconDraft.Id ||
-					iconId == Activities.Dimensions.EmailIconOutbox.Id)
+				if (iconId == Constants.Activities.Dimensions.EmailIconDraft.Id ||
+					iconId == Constants.Activities.Dimensions.EmailIconOutbox.Id)
 				{
 					var toValue = this.Properties[TokenProperties.Activity.To].ValueAsString;
 					// Recipients are separated by semicolons, so "a@x;b@x" splits into 2 parts and

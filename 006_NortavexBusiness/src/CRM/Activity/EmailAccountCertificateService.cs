@@ -140,7 +140,7 @@ WHERE EmailAccount_ID = {emailAccountId}";
 
         private void Application_ItemEvent(long itemId, BusinessObjectInfo boi)
         {
-            if (boi.ID == Activities.Objects.EmailAccount.Id)
+            if (boi.ID == Constants.Activities.Objects.EmailAccount.Id)
             {
                 // Trimming 100 percent removes every entry, not only the changed account, and each
                 // removal fires the dispose callback.

@@ -69,7 +69,7 @@ namespace Nortavex.Business.CRM.Cases
             {
                 //cannot be edited on closed Service
                 if (Parent is SupportRequestCase supportRequest &&
-                    supportRequest.Properties["Case_Status_Dimension_ID"].ValueAsInt64 == CustomerServices.Dimensions.SupportRequestStatusClosed.Id)
+                    supportRequest.Properties["Case_Status_Dimension_ID"].ValueAsInt64 == Constants.CustomerServices.Dimensions.SupportRequestStatusClosed.Id)
                 {
                     throw new LocalizableException(
                         "checklistEditError", 

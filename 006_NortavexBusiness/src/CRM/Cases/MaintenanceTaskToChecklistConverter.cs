@@ -104,7 +104,7 @@ ORDER BY MaintenanceTask_MaintenanceService_ID, MaintenanceTask_NodeOrder")
             double nextNodeOrder)
         {
             var checklistItem = portal.CreateItem(
-                CustomerServices.Objects.ChecklistItem.Guid,
+                Constants.CustomerServices.Objects.ChecklistItem.Guid,
                 false);
 
             checklistItem.Properties["ChecklistItem_Flag_Dimension_ID"].Value =

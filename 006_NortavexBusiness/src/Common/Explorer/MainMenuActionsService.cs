@@ -124,21 +124,21 @@ namespace Nortavex.Business.Common.Explorer
         {
             yield return new MainMenuActionItemInfo
             {
-                Key = Common.Objects.UserSettings.Id.ToString(),
+                Key = Constants.Common.Objects.UserSettings.Id.ToString(),
                 Image = portal.Images.GetImage("settings", new Size(32, 32), MatchingRule.BestMatch),
                 Text = portal.Translation.GetTranslationText("UserSettings"),
-                Action = async i => await explorerController.CreateAndShowItem(Common.Objects.UserSettings.Id)
+                Action = async i => await explorerController.CreateAndShowItem(Constants.Common.Objects.UserSettings.Id)
             };
             yield return new MainMenuActionItemInfo
             {
-                Key = Common.Objects.UserEventSubscriptions.Id.ToString(),
+                Key = Constants.Common.Objects.UserEventSubscriptions.Id.ToString(),
                 Image = portal.Images.GetImage("GenFollow", new Size(32, 32), MatchingRule.BestMatch),
                 Text = portal.Translation.GetTranslationText("UserEventSubscriptions"),
-                Action = async i => await explorerController.CreateAndShowDialog(Common.Objects.UserEventSubscriptions.Id)
+                Action = async i => await explorerController.CreateAndShowDialog(Constants.Common.Objects.UserEventSubscriptions.Id)
             };
             yield return new MainMenuActionItemInfo
             {
-                Key = Common.Objects.ClientSettings.Id.ToString(),
+                Key = Constants.Common.Objects.ClientSettings.Id.ToString(),
                 Image = portal.Images.GetImage("ClientSettings", new Size(32, 32), MatchingRule.BestMatch),
                 Text = portal.Translation.GetTranslationText("ClientSettings"),
                 Action = async i => await OpenClientSettingsDialog(explorerController)
@@ -146,7 +146,7 @@ namespace Nortavex.Business.Common.Explorer
 
             // The indexer lookups here and for tags and email account assume these business
             // objects are present in the configuration.
-            var changePasswordBusinessOnbjectInfo = portal.ConfigurationInfo.BusinessObjectInfos[Common.Objects.ChangePassword.Id];
+            var changePasswordBusinessOnbjectInfo = portal.ConfigurationInfo.BusinessObjectInfos[Constants.Common.Objects.ChangePassword.Id];
             yield return new MainMenuActionItemInfo
             {
                 Key = changePasswordBusinessOnbjectInfo.ID.ToString(),
@@ -159,7 +159,7 @@ namespace Nortavex.Business.Common.Explorer
             // otherwise the menu goes straight from password to tags.
             if (userDefaultEmailAccountId.HasValue)
             {
-                var emailAccountBusinessOnbjectInfo = portal.ConfigurationInfo.BusinessObjectInfos[Activities.Objects.EmailAccount.Id];
+                var emailAccountBusinessOnbjectInfo = portal.ConfigurationInfo.BusinessObjectInfos[Constants.Activities.Objects.EmailAccount.Id];
                 // The key combines the account id with the email account business object id, so it
                 // identifies the single mailbox item and not the object type.
                 var itemId = new ItemUniqueId(userDefaultEmailAccountId.Value, emailAccountBusinessOnbjectInfo.ID);
@@ -172,7 +172,7 @@ namespace Nortavex.Business.Common.Explorer
                 };
             }
 
-            var myTagsBusinessObjectInfo = portal.ConfigurationInfo.BusinessObjectInfos[Common.Objects.MyTags.Id];
+            var myTagsBusinessObjectInfo = portal.ConfigurationInfo.BusinessObjectInfos[Constants.Common.Objects.MyTags.Id];
             yield return new MainMenuActionItemInfo
             {
                 Key = myTagsBusinessObjectInfo.ID.ToString(),
@@ -242,7 +242,7 @@ namespace Nortavex.Business.Common.Explorer
 
         private async Task OpenHelp(IInteractive interactive)
         {
-            var helpUrl = Common.Registry.HelpUrl.Value;
+            var helpUrl = Constants.Common.Registry.HelpUrl.Value;
             // An empty help url is rejected before Process.Start, which would otherwise receive an
             // empty file name.
             if (helpUrl.IsEmpty())
@@ -267,7 +267,7 @@ namespace Nortavex.Business.Common.Explorer
         {
             // The created item is used only when it is a ClientSettingsDialog; any other result is
             // ignored and nothing is shown.
-            if (this.portal.CreateItem(Common.Objects.ClientSettings.Guid, false) is ClientSettingsDialog dlg)
+            if (this.portal.CreateItem(Constants.Common.Objects.ClientSettings.Guid, false) is ClientSettingsDialog dlg)
             {
                 dlg.ExplorerController = explorerController;
                 dlg.Show(false);

@@ -45,7 +45,7 @@ namespace Nortavex.Business.Finance.FixedAssets
 
         bool IsApplicableMaintenanceObject(ItemEventArgs e)
         {
-            if (e.ItemId.Boid != CustomerServices.Objects.MaintenanceObject.Id)
+            if (e.ItemId.Boid != Constants.CustomerServices.Objects.MaintenanceObject.Id)
                 return false;
 
             return e.ContainsKey("MaintenanceObject_Input_InvestmentAmountCC");
@@ -68,7 +68,7 @@ namespace Nortavex.Business.Finance.FixedAssets
             if (e.TryGetValueAsInt64("FinancialDocument_MaintenanceObject_ID", out fixedAssetId))
                 return fixedAssetId;
 
-            if (e.ItemId.Boid == CustomerServices.Objects.MaintenanceObject.Id)
+            if (e.ItemId.Boid == Constants.CustomerServices.Objects.MaintenanceObject.Id)
                 return e.ItemId.Id;
 
             return fixedAssetId;

@@ -37,7 +37,7 @@ namespace Nortavex.Business.Job.Monitor
             string query =
 $@"SELECT Activity_ID, Activity_DatePendingSend
 FROM terpActivities
-WHERE Activity_Icon_Dimension_ID = {Activities.Dimensions.EmailIconOutbox.Id}
+WHERE Activity_Icon_Dimension_ID = {Constants.Activities.Dimensions.EmailIconOutbox.Id}
 AND Activity_RecycleBin = 0
 AND Activity_DatePendingSend < DATEADD(MINUTE, {UnsentEmailValidationTimeoutMinutes * (-1)}, GETDATE())
 ";
@@ -81,7 +81,7 @@ AND Activity_DatePendingSend < DATEADD(MINUTE, {UnsentEmailValidationTimeoutMinu
                         // have left the outbox since the query ran. Such mails are skipped without
                         // being modified.
                         if (mail.Properties["Activity_Icon_Dimension_ID"].ValueAsInt64 ==
-                            Activities.Dimensions.EmailIconOutbox.Id)
+                            Constants.Activities.Dimensions.EmailIconOutbox.Id)
                         {
                             // Marking the mail, creating the notification and saving share one
                             // transactional script, so dbs.Execute() commits them together.

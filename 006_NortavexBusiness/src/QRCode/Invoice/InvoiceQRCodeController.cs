@@ -304,8 +304,8 @@ WHERE [AccountPaymentDetail_AccountNumber] = {BW2GlobalModule.CDBStr(invoice.Iba
             }
             // Accepts a country only when the full-text search yields exactly one row. With zero
             // or several matches the id stays 0 and the user has to pick.
-            var search = ContainerFactory.GetItem<IFullTextSearch>().GetFulltextSearchSQL(invoice.Creditor.PostalAddress.CountryCode, Common.Objects.Country.Id, "Dimension_ID");
-            var script = $"SELECT [Dimension_ID] FROM [dbo].[terpDimensions] WHERE [Dimension_BOID] = {Common.Objects.Country.Id} AND {search}";
+            var search = ContainerFactory.GetItem<IFullTextSearch>().GetFulltextSearchSQL(invoice.Creditor.PostalAddress.CountryCode, Constants.Common.Objects.Country.Id, "Dimension_ID");
+            var script = $"SELECT [Dimension_ID] FROM [dbo].[terpDimensions] WHERE [Dimension_BOID] = {Constants.Common.Objects.Country.Id} AND {search}";
 
             var table = await item.Portal.GetTableAsync(script);
             return table.RowCount == 1 ? table.GetValueAsInt64(0, "Dimension_ID") : 0;

@@ -62,7 +62,7 @@ public class AppointmentAttendeeAvailabilityService
         // and recycled rows are left out.
         var sql = $@"SELECT Activity_ID, Activity_BOID, Activity_Master_Activity_ID, Activity_DateStart, Activity_DateEnd, Activity_IsAllDay, Activity_AssignedTo_Personnel_ID, Activity_CreatedAsParticipant
 FROM terpActivities
-WHERE Activity_BOID IN ({Activities.Objects.Appointment.Id}, {Organization.Objects.Absence.Id})
+WHERE Activity_BOID IN ({Constants.Activities.Objects.Appointment.Id}, {Organization.Objects.Absence.Id})
 AND Activity_DateStart < {GetTimeStamp(end, DateFormat.GeneralDate)} AND Activity_DateEnd >= {GetTimeStamp(start.Date, DateFormat.GeneralDate)}
 AND Activity_RecycleBin = 0
 AND Activity_IsAllDay = 0
@@ -73,7 +73,7 @@ AND Activity_AssignedTo_Personnel_ID IN ({string.Join(",", employeeIds)})";
                 new ItemUniqueId(r.AsInt64("Activity_ID"), r.AsInt64("Activity_BOID")),
                 new ItemUniqueId(r.AsBoolean("Activity_CreatedAsParticipant")
                     ? r.AsInt64("Activity_Master_Activity_ID")
-                    : r.AsInt64("Activity_ID"), Activities.Objects.Appointment.Id),
+                    : r.AsInt64("Activity_ID"), Constants.Activities.Objects.Appointment.Id),
                 new ItemUniqueId(r.AsInt64("Activity_AssignedTo_Personnel_ID"), Organization.Objects.Employee.Id),
                 r.AsDateTime("Activity_DateStart"), r.AsDateTime("Activity_DateEnd"), r.AsBoolean("Activity_IsAllDay")))
             .ToList()

@@ -62,7 +62,7 @@ public class AppointmentEmailTagInputController : EmailTagInputController
         if (masterUniqueId.IsEmpty) masterUniqueId = owner.UniqueId;
         var invitationStatusId =
             tagInput.get_CustomData(TagCustomDataTagItemInvitationStatusId) == null
-                ? Activities.Dimensions.AppointmentInvitationStatusPending.Id
+                ? Constants.Activities.Dimensions.AppointmentInvitationStatusPending.Id
                 : (long)tagInput.get_CustomData(TagCustomDataTagItemInvitationStatusId);
         return new AppointmentAttendee(GetUniqueIdFromCustomData(tagInput, TagCustomDataTagUniqueId), masterUniqueId,
             tagInput.ItemUniqueId,

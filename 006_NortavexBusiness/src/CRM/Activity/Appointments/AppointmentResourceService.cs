@@ -114,7 +114,7 @@ AND Activity_RecycleBin = 0");
         object masterAppointmentId = appointment.ID != 0
             ? (object)appointment.ID
             : new ResolveID(appointment.UniqueId);
-        var resourceAppointment = (ResourceAppointment)appointment.CreateItem(Activities.Objects.AppointmentResource.Guid, false);
+        var resourceAppointment = (ResourceAppointment)appointment.CreateItem(Constants.Activities.Objects.AppointmentResource.Guid, false);
         resourceAppointment.Properties["Activity_Activity_ID"].Value = masterAppointmentId;
         resourceAppointment.Properties["Activity_Master_Activity_ID"].Value = masterAppointmentId;
         resourceAppointment.Properties["Activity_Resource_ID"].Value = resource.ResouceUniqueId.Id;

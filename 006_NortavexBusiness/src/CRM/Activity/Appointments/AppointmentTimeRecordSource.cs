@@ -25,7 +25,7 @@ public class AppointmentTimeRecordSource : ITimeRecordSource
 
     public long ProjectTaskId => appointment.Properties["Activity_ProjectTask_ID"].ValueAsInt64;
 
-    public long ProductId => CustomerServices.Registry.AppointmentServiceDefaultProduct.ValueId;
+    public long ProductId => Constants.CustomerServices.Registry.AppointmentServiceDefaultProduct.ValueId;
 
     public long AccountId => appointment.Properties["Activity_Account_ID"].ValueAsInt64;
     public DateTime StartDate => appointment.StartDate;

@@ -46,7 +46,7 @@ UPDATE terpActivities SET
 FROM terpActivities
 JOIN terpRecurrences ON Recurrence_ID=Activity_Recurrence_ID
 WHERE Activity_Recurrence_ID = {recurrenceUniqueId.Id}
-AND Activity_BOID = {Activities.Objects.Appointment.Id}
+AND Activity_BOID = {Constants.Activities.Objects.Appointment.Id}
 AND Activity_IsRecurrenceException = 0";
 
             using (var script = portal.CreateTransactionalDBScript())
@@ -58,12 +58,12 @@ AND Activity_IsRecurrenceException = 0";
                 script.AddSelect("UPD", $@"SELECT Activity_ID, Activity_BOID
 FROM terpActivities
 WHERE Activity_Recurrence_ID = {recurrenceUniqueId.Id}
-AND Activity_BOID = {Activities.Objects.Appointment.Id}
+AND Activity_BOID = {Constants.Activities.Objects.Appointment.Id}
 AND Activity_IsRecurrenceException = 0");
 
-                script.AddWriteMutationsForEach("[{ForEach.ResultSet.UPD.0}]", Activities.Objects.Appointment.Id);
+                script.AddWriteMutationsForEach("[{ForEach.ResultSet.UPD.0}]", Constants.Activities.Objects.Appointment.Id);
 
-                portal.PostServerEvent(script, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.UPD.0}]", Activities.Objects.Appointment.Id.ToString(), long.MaxValue, long.MaxValue, "", "");
+                portal.PostServerEvent(script, ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.UPD.0}]", Constants.Activities.Objects.Appointment.Id.ToString(), long.MaxValue, long.MaxValue, "", "");
 
                 ts.Information($"Updating items for recurring appointment {recurrenceUniqueId.Id}");
                 script.Execute();

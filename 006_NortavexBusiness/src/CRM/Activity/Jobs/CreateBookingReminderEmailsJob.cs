@@ -113,7 +113,7 @@ WHERE AppointmentBooking_Customer_DateReminder < GETDATE() AND AppointmentBookin
 
             var dataTable = Portal.GetTable(sql);
 
-            return dataTable.GetTableRows().Select(r => new ItemUniqueId(r.AsInt64("AppointmentBooking_Activity_ID"), Activities.Objects.Appointment.Id)).ToList();
+            return dataTable.GetTableRows().Select(r => new ItemUniqueId(r.AsInt64("AppointmentBooking_Activity_ID"), Constants.Activities.Objects.Appointment.Id)).ToList();
         }
     }
 }

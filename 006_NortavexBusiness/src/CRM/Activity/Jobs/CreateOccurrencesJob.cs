@@ -87,7 +87,7 @@ FROM terpRecurrences
 WHERE Recurrence_DateStart < {BusinessProperty.GetTimeStamp(interval.End, DateFormat.GeneralDate)}
 AND (Recurrence_DateEnd >= {BusinessProperty.GetTimeStamp(interval.Start, DateFormat.GeneralDate)} OR Recurrence_NoEndDate = 1)
 AND Recurrence_Master_Recurrence_ID IS NULL
-AND Recurrence_BOID IN ({Activities.Objects.TaskRecurrence.Id}, {Activities.Objects.AppointmentRecurrence.Id})";
+AND Recurrence_BOID IN ({Constants.Activities.Objects.TaskRecurrence.Id}, {Constants.Activities.Objects.AppointmentRecurrence.Id})";
 
             var dataTable = Portal.GetTable(sql);
 

@@ -66,12 +66,12 @@ namespace Nortavex.Business.CRM.Activity.Jobs
                 {
                     // Task and appointment series use different updaters; any other BOID is
                     // rejected.
-                    if (Activities.Objects.TaskRecurrence.Equals(recurrenceUniqueId.Boid))
+                    if (Constants.Activities.Objects.TaskRecurrence.Equals(recurrenceUniqueId.Boid))
                     {
                         TaskOccurrenceUpdater taskOccurrenceUpdater = new TaskOccurrenceUpdater(Portal);
                         taskOccurrenceUpdater.ProcessRecurrence(recurrenceUniqueId);
                     }
-                    else if (Activities.Objects.AppointmentRecurrence.Equals(recurrenceUniqueId.Boid))
+                    else if (Constants.Activities.Objects.AppointmentRecurrence.Equals(recurrenceUniqueId.Boid))
                     {
                         ts.Information($"Job mode [{OccurrenceJobMode.Update}] called for for recurrence appointment");
                         AppointmentOccurrenceUpdater appointmentOccurrenceUpdater = new AppointmentOccurrenceUpdater(Portal);

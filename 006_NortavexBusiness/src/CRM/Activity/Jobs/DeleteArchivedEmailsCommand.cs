@@ -75,7 +75,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
 
         private string GetServerArchivePath()
         {
-            string serverArchivePath = Activities.Registry.ServerArchivePath.Value?.Trim();
+            string serverArchivePath = Constants.Activities.Registry.ServerArchivePath.Value?.Trim();
 
             if(serverArchivePath.IsEmpty()) 
             {

@@ -73,7 +73,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             DateTime today = timeService.Today;
             // The setting is clamped to 2..60 days. Example: 0 becomes 2, giving the window from
             // today to today + 2 days; 90 becomes 60.
-            int leadTimeDays = Activities.Registry.OccurrenceGenerationLeadTimeDays.Value;
+            int leadTimeDays = Constants.Activities.Registry.OccurrenceGenerationLeadTimeDays.Value;
             
             if (leadTimeDays < MinOccurrenceGenerationLeadTimeDays)
             {

@@ -301,8 +301,8 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Commerce
                         FROM terpSalesDocuments
                         join terpCurrencies cur on cur.Currency_ID = SalesDocument_CC_Currency_ID
                         WHERE 
-                        SalesDocument_BOID = {Sales.Objects.Order.Id} and 
-                        SalesDocument_Company_ID = {companyID} and SalesDocument_Edit_Status_Dimension_ID = {Sales.Dimensions.EditStatusReleased.Id}
+                        SalesDocument_BOID = {Constants.Sales.Objects.Order.Id} and 
+                        SalesDocument_Company_ID = {companyID} and SalesDocument_Edit_Status_Dimension_ID = {Constants.Sales.Dimensions.EditStatusReleased.Id}
                         and SalesDocument_Summary_Dimension_ID is null
                         )
                         , tInvoiceLines AS (
@@ -329,7 +329,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Commerce
                 {
                     var foundObj = new MySalesOrdersItemInfo
                     {
-                        ItemId = new ItemUniqueId(Sales.Objects.Quote.Guid),
+                        ItemId = new ItemUniqueId(Constants.Sales.Objects.Quote.Guid),
                         OrderValue = Convert.ToDecimal(row["OrdersValue"].ToString()),
                         Invoiced = Convert.ToDecimal(row["InvoicedValue"].ToString()),
                         CompanyCurrency = row["CompanyCurrency"].ToString(),
@@ -349,7 +349,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Commerce
                           {
                               new MySalesOrdersItemInfo
                               {
-                                  ItemId = new ItemUniqueId(Sales.Objects.Quote.Guid),
+                                  ItemId = new ItemUniqueId(Constants.Sales.Objects.Quote.Guid),
                                   OrderValue = 0,
                                   Invoiced = 0,
                                   CompanyCurrency = "",

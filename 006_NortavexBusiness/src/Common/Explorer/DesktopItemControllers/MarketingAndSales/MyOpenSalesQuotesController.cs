@@ -25,9 +25,9 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
         private IDictionary<int, EntityInfo> companies;
         private IDictionary<OpenSalesQuotesDateRangeFilter, string> filterConditions;
 
-        protected override long BusinessObjectId => Sales.Objects.QuoteList.Id;
+        protected override long BusinessObjectId => Constants.Sales.Objects.QuoteList.Id;
 
-        protected override string ItemBOGuid => Sales.Objects.Quote.Guid;
+        protected override string ItemBOGuid => Constants.Sales.Objects.Quote.Guid;
 
         public MyOpenSalesQuotesController(IMyOpenSalesQuotesDesktopItem desktopItem)
         {
@@ -168,7 +168,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
 
             // The dictionary indexer throws KeyNotFoundException for any filter value not added in
             // Init. Init must have run first, or filterConditions is null.
-            var table = await BusinessItem.Portal.GetTableAsync(BusinessItem.ReplaceSQL(string.Format(dt, Sales.Objects.Quote.Id, companyID, filterConditions[dateRangeFilter], Sales.Dimensions.EditStatusReleased.Id)));
+            var table = await BusinessItem.Portal.GetTableAsync(BusinessItem.ReplaceSQL(string.Format(dt, Constants.Sales.Objects.Quote.Id, companyID, filterConditions[dateRangeFilter], Constants.Sales.Dimensions.EditStatusReleased.Id)));
             var tableRows = table.GetTableRows();
             // The grouped query yields no row when nothing matches, rather than a zero sum.
             if (tableRows.Any())
@@ -177,7 +177,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                 // several currency codes gives one item per currency.
                 return tableRows.Select(row => new MyOpenSalesQuotesItemInfo
                 {
-                    ItemId = new ItemUniqueId(Sales.Objects.Quote.Guid),
+                    ItemId = new ItemUniqueId(Constants.Sales.Objects.Quote.Guid),
                     SummValue = Convert.ToDecimal(row["SummValue"].ToString()),
                     CompanyCurrency = row["CompanyCurrency"].ToString()
                 }).ToList();
@@ -186,7 +186,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
             // the view always has one value to show and the amount is drawn with no currency code
             // in front.
             return new List<MyOpenSalesQuotesItemInfo> { new MyOpenSalesQuotesItemInfo() {
-                    ItemId = new ItemUniqueId(Sales.Objects.Quote.Guid),
+                    ItemId = new ItemUniqueId(Constants.Sales.Objects.Quote.Guid),
                     SummValue = Decimal.Zero,
                     CompanyCurrency = "",
                 } };

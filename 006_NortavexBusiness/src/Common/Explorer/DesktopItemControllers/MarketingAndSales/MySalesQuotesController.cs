@@ -25,8 +25,8 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
     {
         private readonly IMySalesQuotesDesktopItem desktopItem;
         private System.Collections.Generic.IDictionary<int, EntityInfo> companies;
-        protected override long BusinessObjectId => Sales.Objects.QuoteList.Id;
-        protected override string ItemBOGuid => Sales.Objects.Quote.Guid;
+        protected override long BusinessObjectId => Constants.Sales.Objects.QuoteList.Id;
+        protected override string ItemBOGuid => Constants.Sales.Objects.Quote.Guid;
 
         private readonly string WidgetSettingsKey = "MySalesQuotes_WidgetUserSetting";
 
@@ -113,7 +113,7 @@ GROUP BY SalesDocument_Company_ID, Currency_Code";
             // The placeholders are filled in order: the quote object ID, the chosen company ID,
             // and the Released edit status. The company ID is an int, so only digits are inserted
             // for it.
-            var sql = string.Format(sqlTemplate, Sales.Objects.Quote.Id, companyID, Sales.Dimensions.EditStatusReleased.Id);
+            var sql = string.Format(sqlTemplate, Constants.Sales.Objects.Quote.Id, companyID, Constants.Sales.Dimensions.EditStatusReleased.Id);
             var rows = (await this.BusinessItem.Portal.GetTableAsync(this.BusinessItem.ReplaceSQL(sql))).GetTableRows();
             // With no released quotes the query returns no rows. A single zero-valued item is
             // returned so the widget still shows "0.00" rather than an empty list.
@@ -122,7 +122,7 @@ GROUP BY SalesDocument_Company_ID, Currency_Code";
                 var noData = new List<MySalesQuotesItemInfo>();
                 noData.Add(new MySalesQuotesItemInfo()
                 {
-                    ItemId = new ItemUniqueId(Sales.Objects.Quote.Guid),
+                    ItemId = new ItemUniqueId(Constants.Sales.Objects.Quote.Guid),
                     QuotesVolumeValue = 0M,
                     CompanyCurrency = ""
 
@@ -132,7 +132,7 @@ GROUP BY SalesDocument_Company_ID, Currency_Code";
             }
             return rows.Select(row => new MySalesQuotesItemInfo()
             {
-                ItemId = new ItemUniqueId(Sales.Objects.Quote.Guid),
+                ItemId = new ItemUniqueId(Constants.Sales.Objects.Quote.Guid),
                 QuotesVolumeValue = System.Convert.ToDecimal(row["QuotesVolumeValue"].ToString()),
                 CompanyCurrency = row["CompanyCurrency"].ToString()
             }).ToList();

@@ -27,9 +27,9 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
 
         private IDictionary<DateRangeFilter, string> filterConditions;
 
-        protected override long BusinessObjectId => Sales.Objects.SalesTripList.Id;
+        protected override long BusinessObjectId => Constants.Sales.Objects.SalesTripList.Id;
 
-        protected override string ItemBOGuid => Sales.Objects.SalesTrip.Guid;
+        protected override string ItemBOGuid => Constants.Sales.Objects.SalesTrip.Guid;
 
         private readonly string WidgetSettingsKey = "MySalesTrips_WidgetUserSetting";
         public MySalesTripsController(IMySalesTripsDesktopItem desktopItem)
@@ -138,7 +138,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                 // GetItems query filters out completed trips, so the trip leaves the list the next
                 // time it loads.
                 businessItem = BusinessItem.OpenItem(item.ItemId.Id, item.ItemId.Boid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite);
-                businessItem.Properties["SalesRoutePlan_Status_Dimension_ID"].Value = Sales.Dimensions.SalesTourItemStatusCompleted.Id;
+                businessItem.Properties["SalesRoutePlan_Status_Dimension_ID"].Value = Constants.Sales.Dimensions.SalesTourItemStatusCompleted.Id;
                 businessItem.SaveAndClose();
             }
             finally
@@ -168,7 +168,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                         FROM terpSalesRoutesPlans
                         WHERE 
                             SalesRoutePlan_Personnel_ID = [{{CurrentUserID}}] AND
-                            SalesRoutePlan_Status_Dimension_ID <> {Sales.Dimensions.SalesTourItemStatusCompleted.Id} AND
+                            SalesRoutePlan_Status_Dimension_ID <> {Constants.Sales.Dimensions.SalesTourItemStatusCompleted.Id} AND
                             ({filterConditions[filterKind]}) ";
             var rows = (await BusinessItem.Portal.GetTableAsync(this.BusinessItem.ReplaceSQL(sqlTemplate, false))).GetTableRows();
 
