@@ -259,7 +259,7 @@ ORDER BY [EmailRule_OrderBy]";
             Properties["EmailRule_Condition"].ManagedValue = EmailRuleInfo.Condition.Value;
             // Only active actions are stored, as an XML list of action IDs with their string
             // values. GetActionItems reads this list back.
-            Properties["EmailRule_Actions"].ManagedValue = XMLHelper.Serialize(GetEmailRuleActionValues(), false);
+            Properties["EmailRule_Actions"].ManagedValue = XmlSerializationExtensions.Serialize(GetEmailRuleActionValues(), false);
         }
 
         protected override void OnSaveInternal(OblaTec.BW2Browser.Database.DBScript dbs, System.Collections.Hashtable propertyResolver)
@@ -420,7 +420,7 @@ ORDER BY [EmailRule_OrderBy]";
             var actionsValue = Properties["EmailRule_Actions"]?.ManagedValue?.ToString();
             // A missing or empty actions property is treated as a rule with no stored actions, so
             // every action starts out inactive.
-            var values = XMLHelper.Deserialize<List<EmailRuleActionValue>>(actionsValue) ?? new List<EmailRuleActionValue>();
+            var values = XmlSerializationExtensions.Deserialize<List<EmailRuleActionValue>>(actionsValue) ?? new List<EmailRuleActionValue>();
 
             // Every action the service offers gets one item. DefaultIfEmpty keeps actions with no
             // stored value and marks them inactive.

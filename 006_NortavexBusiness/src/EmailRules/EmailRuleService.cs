@@ -254,10 +254,10 @@ namespace Nortavex.Business.EmailRules
                         // The rule's stored action string for this action is the XML form of
                         // EmailMessageContent, not a list of ids, so the shared ConvertToValues
                         // cannot be used.
-                        EmailMessageContent emailMessage = XMLHelper.Deserialize<EmailMessageContent>(value);
+                        EmailMessageContent emailMessage = XmlSerializationExtensions.Deserialize<EmailMessageContent>(value);
                         return new object[] { emailMessage };
                     },
-                    ConvertToStringFunc = values => values.IsEmpty() ? String.Empty : XMLHelper.Serialize(values[0])
+                    ConvertToStringFunc = values => values.IsEmpty() ? String.Empty : XmlSerializationExtensions.Serialize(values[0])
                 }
             }
         };
@@ -606,7 +606,7 @@ ORDER BY [EmailRule_OrderBy]";
                 var actions = emailRule["EmailRule_Actions"]?.ToString();
                 // A rule whose actions cannot be turned into a non-empty list is skipped. The
                 // action values of all matching rules are appended in rule order.
-                var actionValues = XMLHelper.Deserialize<List<EmailRuleActionValue>>(actions);
+                var actionValues = XmlSerializationExtensions.Deserialize<List<EmailRuleActionValue>>(actions);
                 if(actionValues.IsEmpty())
                 {
                     continue;

@@ -99,7 +99,7 @@ namespace Nortavex.Business.Preview
             // Without a custom layout, the link condition 1 = 0 matches no rows, so the grid
             // starts empty.
             Layout = ViewType.CustomLayoutInfo != null
-                ? XMLHelper.Deserialize<GridLayoutInfo>(ViewType.CustomLayoutInfo.OuterXml)
+                ? XmlSerializationExtensions.Deserialize<GridLayoutInfo>(ViewType.CustomLayoutInfo.OuterXml)
                 : new GridLayoutInfo
                 {
                     LinkCondition = " 1 = 0 "

@@ -127,13 +127,13 @@ namespace Nortavex.Business.Common.Explorer
                 data = string.Empty;
             }
 
-            return XMLHelper.Deserialize<MenuActionsCustomizationLayout>(data);
+            return XmlSerializationExtensions.Deserialize<MenuActionsCustomizationLayout>(data);
         }
 
         public void SaveLayout(MenuActionsCustomizationLayout layout)
         {
             var userSettings = this.item.UserSettings;
-            userSettings.SetValue(MenuActionsLayoutKey, XMLHelper.Serialize(layout, false));
+            userSettings.SetValue(MenuActionsLayoutKey, XmlSerializationExtensions.Serialize(layout, false));
             userSettings.Write();
         }
 

@@ -365,7 +365,7 @@ namespace Nortavex.Business.Job.Monitor
                 EventName = eventName,
             };
 
-            return XMLHelper.Serialize(info, true);
+            return XmlSerializationExtensions.Serialize(info, true);
         }
 
         /// <summary>

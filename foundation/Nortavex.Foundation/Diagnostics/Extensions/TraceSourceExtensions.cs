@@ -69,6 +69,19 @@ namespace Nortavex.Diagnostics.Extensions
             Write(traceSource, TraceEventType.Verbose, 0, null, message, args);
         }
 
+        /// <summary>
+        /// Runs <paramref name="action"/> and writes its duration with the context as a verbose
+        /// event. An exception of the action is not caught; nothing is written then.
+        /// </summary>
+        public static void TraceExecutionTime(this TraceSource traceSource, Action action, LogContextInfo context)
+        {
+            var stopwatch = Stopwatch.StartNew();
+            action();
+            stopwatch.Stop();
+            Write(traceSource, TraceEventType.Verbose, 0, null, "{0} {1} {2}: {3} ms",
+                new object[] { context?.SourceType, context?.Code, context?.EventName, stopwatch.ElapsedMilliseconds });
+        }
+
         private static void Write(TraceSource traceSource, TraceEventType eventType, int id, Exception exception, string message, object[] args)
         {
             if (traceSource == null)

@@ -133,7 +133,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
                    // BinaryWriter.Write, matching SaveWidgetSettings.
                    using (var binaryReader = new BinaryReader(stream))
                    {
-                       TWidgetController settingsFromStorage = XMLHelper.Deserialize<TWidgetController>(binaryReader.ReadString());
+                       TWidgetController settingsFromStorage = XmlSerializationExtensions.Deserialize<TWidgetController>(binaryReader.ReadString());
                        if (settingsFromStorage != null)
                            widgetSettings = settingsFromStorage;
                    }
@@ -153,7 +153,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
             BusinessItem.UserSettings.SaveUserSetting(widgetSettingsKey, stream =>
             {
                 using (var binaryWriter = new BinaryWriter(stream))
-                    binaryWriter.Write(XMLHelper.Serialize(widgetSettings, false) + string.Empty);
+                    binaryWriter.Write(XmlSerializationExtensions.Serialize(widgetSettings, false) + string.Empty);
             });
 
         }
