@@ -20,6 +20,8 @@ using Nortavex.Business.Common;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
 
+using EmailTemplate = Nortavex.Business.Activities.Generation.Templates.EmailTemplate;
+using TemplateSelector = Nortavex.Business.Activities.Generation.TemplateSelector;
 namespace Nortavex.Business.EmailRules
 {
     public class EmailRuleService<TEmailRuleItem> 

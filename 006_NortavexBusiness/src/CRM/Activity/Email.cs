@@ -197,12 +197,12 @@ namespace Nortavex.Business.CRM.Activity
             base.OnLayoutComplete();
 
             var recipients = LoadRecipients();
-            toInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.To, recipients));
-            ccInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.CC, recipients));
-            bccInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.BCC, recipients));
+            toInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailTo, recipients));
+            ccInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailCc, recipients));
+            bccInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailBcc, recipients));
             
-            toInboxInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.To, recipients));
-            ccInboxInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.CC, recipients));
+            toInboxInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailTo, recipients));
+            ccInboxInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailCc, recipients));
             
             UpdateSmimeIcons();
             // An import hint is offered only for an incoming email whose sender has no active
@@ -574,9 +574,9 @@ namespace Nortavex.Business.CRM.Activity
         {
             base.OnBeforeSave(ref Cancel);
 
-            AddRecipients(RecipientType.To, toInputController?.tagInputControl);
-            AddRecipients(RecipientType.CC, ccInputController?.tagInputControl);
-            AddRecipients(RecipientType.BCC, bccInputController?.tagInputControl);
+            AddRecipients(RecipientType.EmailTo, toInputController?.tagInputControl);
+            AddRecipients(RecipientType.EmailCc, ccInputController?.tagInputControl);
+            AddRecipients(RecipientType.EmailBcc, bccInputController?.tagInputControl);
 
             // These checks mirror what OnPropertyChanged enforces when encryption is switched on.
             // They make the save fail if confidential or private was turned off afterwards, or if

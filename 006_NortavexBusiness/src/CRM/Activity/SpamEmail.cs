@@ -67,7 +67,7 @@ namespace Nortavex.Business.CRM.Activity
 
 			using (var script = Portal.CreateTransactionalDBScript())
 			{
-				new RecipientTagInputCollection(tagInputs).SaveToDBScript(this, script, RecipientType.To);
+				new RecipientTagInputCollection(tagInputs).SaveToDBScript(this, script, RecipientType.EmailTo);
 
 				var emailBoi = Portal.ConfigurationInfo.BusinessObjectInfos[Portal.EmailBusinessObjectGUID];
 				// The conversion and the three mapping updates share one transactional script, so

@@ -518,7 +518,7 @@ namespace Nortavex.Business.Common.Explorer
                     {
                         // Delete mode is needed for DeleteWithQuestion; the user may still cancel
                         // in the dialog.
-                        var sourceItem = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInDeleteMode);
+                        var sourceItem = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             sourceItem.DeleteWithQuestion();
@@ -544,7 +544,7 @@ namespace Nortavex.Business.Common.Explorer
                         HasSeparator = true,
                         Action = async i =>
                         {
-                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInDeleteMode) as Identifier;
+                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite) as Identifier;
                             try
                             {
                                 item.ImportLibraryItem();
@@ -567,7 +567,7 @@ namespace Nortavex.Business.Common.Explorer
                         HasSeparator = true,
                         Action = async i =>
                         {
-                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInDeleteMode) as Identifier;
+                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite) as Identifier;
                             try
                             {
                                 item.RepairFolderImport();
@@ -590,7 +590,7 @@ namespace Nortavex.Business.Common.Explorer
                         HasSeparator = true,
                         Action = async i =>
                         {
-                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInDeleteMode) as Identifier;
+                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite) as Identifier;
                             try
                             {
                                 item.CreateExpandedHierarchy();

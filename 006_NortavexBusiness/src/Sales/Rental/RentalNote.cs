@@ -714,7 +714,7 @@ WHERE Account_ID = {0}",
 				RentalStatusId != Nortavex.Business.Constants.Sales.Dimensions.RentalStatusRentFinished.Id)
 				throw new InvalidOperationException("Wrong status to undo finish rent");
 
-			var rentalObject = Portal.OpenTypedItem<RentalObject>(RentalObjectId, Nortavex.Business.Constants.CustomerServices.Objects.RentalObject.Id, OpenStyle.LockForWriting);
+			var rentalObject = Portal.OpenTypedItem<RentalObject>(RentalObjectId, Nortavex.Business.Constants.CustomerServices.Objects.RentalObject.Id, OpenStyle.OpenForWrite);
 			try
 			{
 				var rentalObjectState = rentalObject.GetLastRentalObjectState() ?? throw new InvalidOperationException("Last rental object state cannot be retrieved");
@@ -728,7 +728,7 @@ WHERE Account_ID = {0}",
 
 				Unlock();
 
-				var rentalNote = Portal.OpenTypedItem<RentalNote>(ID, Nortavex.Business.Constants.CustomerServices.Objects.RentalNote.Id, OpenStyle.LockForWriting);
+				var rentalNote = Portal.OpenTypedItem<RentalNote>(ID, Nortavex.Business.Constants.CustomerServices.Objects.RentalNote.Id, OpenStyle.OpenForWrite);
 				try
 				{
 					rentalNote.RentalStatusId = Nortavex.Business.Constants.Sales.Dimensions.RentalStatusInRent.Id;
@@ -768,7 +768,7 @@ WHERE Account_ID = {0}",
 			if(!Save())
 				return;
 
-			var rentalObject = Portal.OpenTypedItem<RentalObject>(RentalObjectId, Nortavex.Business.Constants.CustomerServices.Objects.RentalObject.Id, OpenStyle.LockForWriting);
+			var rentalObject = Portal.OpenTypedItem<RentalObject>(RentalObjectId, Nortavex.Business.Constants.CustomerServices.Objects.RentalObject.Id, OpenStyle.OpenForWrite);
 			try
 			{
 				RentalObjectState rentalObjectState;
@@ -797,7 +797,7 @@ WHERE Account_ID = {0}",
 					// this instance holds.
 					Unlock();
 
-					var rentalNote = Portal.OpenTypedItem<RentalNote>(ID, Nortavex.Business.Constants.CustomerServices.Objects.RentalNote.Id, OpenStyle.LockForWriting);
+					var rentalNote = Portal.OpenTypedItem<RentalNote>(ID, Nortavex.Business.Constants.CustomerServices.Objects.RentalNote.Id, OpenStyle.OpenForWrite);
 					try
 					{
 						rentalNote.RentalStatusId = nextStatusId;
@@ -1820,7 +1820,7 @@ ID);
 
 			SupportRequest supportRequest = null;
 
-			var rentalObject = OpenTypedItem<RentalObject>(RentalObjectId, Nortavex.Business.Constants.CustomerServices.Objects.RentalObject.Id, OpenStyle.LockForWriting);
+			var rentalObject = OpenTypedItem<RentalObject>(RentalObjectId, Nortavex.Business.Constants.CustomerServices.Objects.RentalObject.Id, OpenStyle.OpenForWrite);
 			try
 			{
 				rentalObject.SetStatusOnRepair();

@@ -11,6 +11,7 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Globalization;
 using Nortavex.BW2Client.Extensions;
+using ActivityTemplate = Nortavex.Business.Activities.Generation.Templates.ActivityTemplate;
 using Constants = Nortavex.Business.Constants;
 
 namespace Nortavex.Business.Activities.Generation.Generators

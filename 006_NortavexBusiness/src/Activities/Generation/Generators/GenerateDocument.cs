@@ -16,6 +16,7 @@ using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.Documents;
 using OblaTec.BusinessSuite;
 
+using DocumentTemplate = Nortavex.Business.Activities.Generation.Templates.DocumentTemplate;
 namespace Nortavex.Business.Activities.Generation.Generators
 {
 	public class GenerateDocument

@@ -17,6 +17,7 @@ using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;
 using Nortavex.ObjectModel;
 
+using EmailTemplate = Nortavex.Business.Activities.Generation.Templates.EmailTemplate;
 namespace Nortavex.Business.Activities.Generation.Generators
 {
 	public class GenerateEmail : GenerateActivity<EmailGenerationState, Email, EmailTemplate>

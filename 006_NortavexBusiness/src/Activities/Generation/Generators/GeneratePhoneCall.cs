@@ -5,6 +5,7 @@ using Nortavex.BW2Client.Extensions;
 
 using OblaTec.BW2Browser.BusinessObjects;
 
+using PhoneCallTemplate = Nortavex.Business.Activities.Generation.Templates.PhoneCallTemplate;
 namespace Nortavex.Business.Activities.Generation.Generators
 {
 	/// <summary>

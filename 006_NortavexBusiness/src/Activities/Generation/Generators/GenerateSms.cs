@@ -7,6 +7,7 @@ using Nortavex.Business.Activities.Generation.Common;
 using Nortavex.Business.Activities.Generation.GenerationStates;
 using Nortavex.Business.Activities.Generation.Templates;
 
+using SmsTemplate = Nortavex.Business.Activities.Generation.Templates.SmsTemplate;
 namespace Nortavex.Business.Activities.Generation.Generators
 {
     /// <summary>

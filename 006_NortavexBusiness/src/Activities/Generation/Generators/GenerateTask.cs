@@ -5,6 +5,7 @@ using Nortavex.BW2Client.Extensions;
 
 using OblaTec.BW2Browser.BusinessObjects;
 
+using TaskTemplate = Nortavex.Business.Activities.Generation.Templates.TaskTemplate;
 namespace Nortavex.Business.Activities.Generation.Generators
 {
 	/// <summary>
