@@ -334,7 +334,7 @@ namespace Nortavex.Business.CRM.Documents
       // and the value order always match. Add throws if two columns share a name.
       for (int i = 0; i < di.Table.Columns.Count; i++)
       {
-        Column col = di.Table.Columns[i];
+        Column col = di.Table.Columns.get_Column(i);
         // Id columns, boid columns and the configuration XML itself are never exported.
         if (col.Name != string.Empty && IsWordConfigurationColumn(col.Name))
         {

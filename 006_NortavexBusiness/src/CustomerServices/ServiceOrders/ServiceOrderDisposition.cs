@@ -21,7 +21,7 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
 
-using static Nortavex.Constants.CustomerServices.Registry;
+using static Nortavex.Business.Constants.CustomerServices.Registry;
 
 using Control = OblaTec.BW2Browser.Forms.Control;
 using Form = System.Windows.Forms.Form;

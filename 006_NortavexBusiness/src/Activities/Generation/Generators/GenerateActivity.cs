@@ -174,7 +174,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
                 {
                     // Only the first row is read. Document fields are added first, so they win
                     // over context item fields that have the same name.
-                    replacements.Add(docInfo.Table.Columns[i].Name, docInfo.Table.GetValue(0, i));
+                    replacements.Add(docInfo.Table.Columns.get_Column(i).Name, docInfo.Table.GetValue(0, i));
                 }
             }
 
@@ -226,7 +226,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
             // Each relation is queued on the script as its own additional relation item.
             for (int i = 0; i < template.Relations.Count; i++)
             {
-                BusinessItem item2 = Portal.CurrentInstance.CreateItem(OblaTec.BW2Client.Constants.Common.Objects.AdditionalRelation.Guid, true);
+                BusinessItem item2 = Portal.CurrentInstance.CreateItem(Nortavex.Business.Constants.Common.Objects.AdditionalRelation.Guid, true);
                 // A ResolveID lets the script resolve the activity's ID when it runs, because that
                 // ID may not exist yet.
                 item2.Properties["ItemAdditionalRelation_Item_ID"].Value = new OblaTec.BW2Browser.BusinessObjects.ResolveID(bi.UniqueId);
@@ -262,7 +262,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
                 ai.Properties["Document_Name"].Value = template.Attachments[i].Name;
                 ai.Properties["Document_Type"].Value = template.Attachments[i].Type;
                 ai.Properties["Document_Size"].Value = template.Attachments[i].Size;
-                ai.Properties["Document_Private_Dimension_ID"].Value = OblaTec.BusinessSuite.Activities.Constants.DocumentManagement.Dimensions.DocumentSecurityPublic.Id;
+                ai.Properties["Document_Private_Dimension_ID"].Value = Nortavex.Business.Constants.DocumentManagement.Dimensions.DocumentSecurityPublic.Id;
                 ai.Properties["Document_Language_Dimension_ID"].Value = template.Attachments[i].LanguageId;
                 ai.Properties["Document_Subject"].Value = template.Attachments[i].Subject;
                 ai.Properties["Document_IsAttachment"].Value = true;

@@ -160,7 +160,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
 				// replacement key.
 				for (var i = 0; i <= documentData.Table.Columns.Count - 1; i++)
 				{
-					document.Add(documentData.Table.Columns[i].Name, documentData.Table.GetValue(0, i));
+					document.Add(documentData.Table.Columns.get_Column(i).Name, documentData.Table.GetValue(0, i));
 				}
 			}
 

@@ -74,7 +74,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
         {
             // An empty registry value turns salutation replacement off. Without this check,
             // Replace would throw on an empty search string.
-            string salutationVariable = OblaTec.BusinessSuite.Activities.Constants.Activities.Registry.SalutationPlaceholder.Value;
+            string salutationVariable = Nortavex.Business.Constants.Activities.Registry.SalutationPlaceholder.Value;
             if (!string.IsNullOrEmpty(salutationVariable))
             {
                 // The salutation is built from the account and contact of the generation state, in

@@ -87,7 +87,7 @@ namespace Nortavex.Business.Activities.Generation.Templates
                 Dictionary<string, string> values = new Dictionary<string, string>();
                 for (int j = 0; j <= t.Columns.Count - 1; j++)
                 {
-                    string columnName = t.Columns[j].Name;
+                    string columnName = t.Columns.get_Column(j).Name;
                     // These three columns are blanked because they identify the setting row of the
                     // template and the item it belongs to, not the document that will be generated
                     // from it.

@@ -30,7 +30,7 @@ namespace Nortavex.Business.Preview.Activity.Email
         protected override string ActivitiesPreviewTemplateCode => "EmailDetails";
 
         protected override Nortavex.Common.Constants.Info ObjectInfo =>
-            Nortavex.Common.Constants.Activities.Objects.Email;
+            Nortavex.Business.Constants.Activities.Objects.Email;
 
         /// <summary>
         /// Appended to the base select list, so each entry starts with a comma; the alias "a" must
