@@ -19,12 +19,12 @@ namespace Nortavex.Business.Finance
 			this.portal = portal;
 		}
 
-		public List<(DateTimeInterval WeekRange, decimal Amount)> GetDueDebtorAmountByWeek(LiquidityPlanningData liquidityPlanningData)
+		public List<(DateTimeInterval DateInterval, decimal Amount)> GetDueDebtorAmountByWeek(LiquidityPlanningData liquidityPlanningData)
         {
 			return GetDueDebtorCreditorAmountByWeek("Sales", Constants.Sales.Objects.Invoice.Id, Constants.Sales.Objects.Payment.Id, Constants.Sales.Objects.CreditNote.Id, liquidityPlanningData);
         }
 
-		public List<(DateTimeInterval WeekRange, decimal Amount)> GetDueCreditorAmountByWeek(LiquidityPlanningData liquidityPlanningData)
+		public List<(DateTimeInterval DateInterval, decimal Amount)> GetDueCreditorAmountByWeek(LiquidityPlanningData liquidityPlanningData)
         {
 			return GetDueDebtorCreditorAmountByWeek("Purchase", Constants.Purchase.Objects.Invoice.Id, Constants.Purchase.Objects.Payment.Id, Constants.Purchase.Objects.CreditNote.Id, liquidityPlanningData);
         }
@@ -56,7 +56,7 @@ namespace Nortavex.Business.Finance
         }
 
 
-		public List<(DateTimeInterval WeekRange, decimal Amount)> GetForecastFromOpportunities(LiquidityPlanningData liquidityPlanningData)
+		public List<(DateTimeInterval DateInterval, decimal Amount)> GetForecastFromOpportunities(LiquidityPlanningData liquidityPlanningData)
         {
             var opportunities = portal
                 .GetTableNoCacheUpdate(portal.ReplaceSQL($@"
@@ -104,7 +104,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1"));
             return result;
         }
 
-		public List<(DateTimeInterval WeekRange, decimal Amount)> GetForecastFromOrdersInProgress(LiquidityPlanningData liquidityPlanningData)
+		public List<(DateTimeInterval DateInterval, decimal Amount)> GetForecastFromOrdersInProgress(LiquidityPlanningData liquidityPlanningData)
 		{
 			var orders = GetSalesOrdersAmountByTargetDate(liquidityPlanningData.CompanyId, liquidityPlanningData.DateFrom, liquidityPlanningData.DateUntil, liquidityPlanningData.BufferDays);
 			var orderInvoices = GetRelatedInvoice(orders.Select(c => c.Id).ToList(),
@@ -126,7 +126,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1"));
 			return result;
 		}
 
-		public List<(DateTimeInterval WeekRange, decimal Amount)> GetOtherLiquidityInflow(LiquidityPlanningData liquidityPlanningData)
+		public List<(DateTimeInterval DateInterval, decimal Amount)> GetOtherLiquidityInflow(LiquidityPlanningData liquidityPlanningData)
         {
 			var salesDocuments = GetSalesPurchaseDocumentAmount("Sales", Constants.Sales.Objects.Payment.Id, liquidityPlanningData.CompanyId, liquidityPlanningData.DateFrom, liquidityPlanningData.DateUntil);
 			salesDocuments.AddRange(GetSalesPurchaseDocumentAmount("Sales", Constants.Sales.Objects.Refund.Id, liquidityPlanningData.CompanyId, liquidityPlanningData.DateFrom, liquidityPlanningData.DateUntil));
@@ -137,7 +137,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1"));
 			return GetAmountByWeek(liquidityPlanningData.Weeks, salesDocuments);
         }
 
-		public List<(DateTimeInterval WeekRange, decimal Amount)> GetOtherLiquidityOutflow(LiquidityPlanningData liquidityPlanningData)
+		public List<(DateTimeInterval DateInterval, decimal Amount)> GetOtherLiquidityOutflow(LiquidityPlanningData liquidityPlanningData)
         {
 			var purchaseDocuments = GetSalesPurchaseDocumentAmount("Purchase", Constants.Purchase.Objects.Payment.Id, liquidityPlanningData.CompanyId, liquidityPlanningData.DateFrom, liquidityPlanningData.DateUntil);
             purchaseDocuments.AddRange(GetSalesPurchaseDocumentAmount("Purchase", Constants.Purchase.Objects.Refund.Id, liquidityPlanningData.CompanyId, liquidityPlanningData.DateFrom, liquidityPlanningData.DateUntil));

@@ -11,7 +11,7 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Sales.Documents;
-using BW2Global;
+using OblaTec.BW2Global;
 using OblaTec;
 using Microsoft.VisualBasic;
 using Nortavex.Business.Projects;

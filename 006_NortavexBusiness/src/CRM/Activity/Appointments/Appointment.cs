@@ -1,4 +1,4 @@
-using BW2Global;
+using OblaTec.BW2Global;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;

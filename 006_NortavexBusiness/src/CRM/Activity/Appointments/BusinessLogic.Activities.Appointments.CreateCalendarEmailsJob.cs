@@ -1,5 +1,5 @@
 using BW2Client;
-using BW2Global;
+using OblaTec.BW2Global;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;
 

@@ -57,7 +57,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 		/// Only a master appointment may start a series. It returns the master's (series, assignee)
 		/// pair first, then one pair per employee attendee.
 		/// </summary>
-		public IReadOnlyList<(ItemUniqueId recurrence, ItemUniqueId to)> Create(DBScript dbs, Appointment appointment, Nortavex.Business.Recurrence.Recurrence recurrencePattern)
+		public IReadOnlyList<(ItemUniqueId RecurrenceId, ItemUniqueId AttendeeRecurrenceId)> Create(DBScript dbs, Appointment appointment, Nortavex.Business.Recurrence.Recurrence recurrencePattern)
 		{
 			AssertMasterAppointment(appointment);
 
@@ -71,7 +71,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 		/// Order matters here. The master is saved first so attendee and resource items can point
 		/// at it through ResolveID, and it is closed only after they are written.
 		/// </summary>
-		public IReadOnlyList<(ItemUniqueId recurrence, ItemUniqueId to)> Create(DBScript dbs, RecurrenceAppointment recurrence, IReadOnlyList<AppointmentAttendee> attendees, IReadOnlyList<AppointmentResource> resources)
+		public IReadOnlyList<(ItemUniqueId RecurrenceId, ItemUniqueId AttendeeRecurrenceId)> Create(DBScript dbs, RecurrenceAppointment recurrence, IReadOnlyList<AppointmentAttendee> attendees, IReadOnlyList<AppointmentResource> resources)
 		{
 			recurrence.SaveToDBScript(dbs);
 
@@ -169,7 +169,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 		/// Lists the employee copies of the appointment's series as (series, employee) pairs. An
 		/// attendee appointment always yields an empty list.
 		/// </summary>
-		public IReadOnlyList<(ItemUniqueId recurrence, ItemUniqueId to)> GetAttendeeRecurrences(Appointment appointment)
+		public IReadOnlyList<(ItemUniqueId RecurrenceId, ItemUniqueId AttendeeRecurrenceId)> GetAttendeeRecurrences(Appointment appointment)
 		{
 			if (appointment.IsAttendeeAppointment)
 			{

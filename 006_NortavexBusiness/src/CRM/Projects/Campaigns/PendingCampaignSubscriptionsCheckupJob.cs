@@ -71,7 +71,7 @@ OR
 
 			foreach (var targetId in targetIds)
 			{
-				var target = Portal.OpenTypedItem<Projects.CampaignTarget>(targetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
+				var target = Portal.OpenTypedItem<Campaigns.CampaignTarget>(targetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
 
 				try
 				{

@@ -25,7 +25,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 		#region IExternalInputActionCommand
 		public void ExecuteAction(long actionId)
 		{
-			var target = portal.OpenTypedItem<Projects.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
+			var target = portal.OpenTypedItem<Campaigns.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
 
 			try
 			{
@@ -52,8 +52,8 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 		{
 			var state = biItem != null ? new CampaignTargetExternalActionState(biItem) : new CampaignTargetExternalActionState(replacements);
 			var target = biItem != null
-				? biItem.OpenTypedItem<Projects.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.OpenReadOnly)
-				: portal.OpenTypedItem<Projects.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.OpenReadOnly);
+				? biItem.OpenTypedItem<Campaigns.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.OpenReadOnly)
+				: portal.OpenTypedItem<Campaigns.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.OpenReadOnly);
 
 			try
 			{

@@ -43,7 +43,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 				throw new InvalidOperationException("Cannot execute [ChangeCampaignTargetStatus] action. Status id has a wrong business object type.");
 			}
 
-			var target = portal.OpenTypedItem<Projects.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
+			var target = portal.OpenTypedItem<Campaigns.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
 
 			try
 			{

@@ -39,7 +39,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 		#region IExternalInputActionCommand
 		public void ExecuteAction(long actionId)
 		{
-			var target = portal.OpenTypedItem<Projects.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
+			var target = portal.OpenTypedItem<Campaigns.CampaignTarget>(state.TargetId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.Normal);
 
 			try
 			{

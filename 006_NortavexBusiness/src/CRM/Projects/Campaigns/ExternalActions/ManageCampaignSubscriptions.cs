@@ -44,7 +44,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns.ExternalActions
 		{
 			long targetItemId = biItem.Properties["Activity_Item_ID"].ValueAsInt64;
 
-			var target = biItem.OpenTypedItem<Projects.CampaignTarget>(targetItemId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.OpenReadOnly);
+			var target = biItem.OpenTypedItem<Campaigns.CampaignTarget>(targetItemId, Constants.Projects.Objects.CampaignTarget.Id, BusinessItem.OpenStyle.OpenReadOnly);
 
 			try
 			{
