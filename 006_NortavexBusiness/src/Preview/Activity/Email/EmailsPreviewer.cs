@@ -7,7 +7,6 @@ using System.Linq;
 using System.Linq.Expressions;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
-using Csla;
 using Constants = Nortavex.Business.Common.Constants;
 using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using Nortavex.Previews.Previewer;

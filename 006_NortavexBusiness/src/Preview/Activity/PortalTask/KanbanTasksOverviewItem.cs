@@ -13,7 +13,6 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using OblaTec.BusinessSuite;
-using Csla;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;
 using Nortavex.Controls;
