@@ -2,6 +2,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using OblaTec.BW2Browser.Controls;
+using ToolBar = OblaTec.BW2Browser.Controls.ToolBar;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
@@ -494,7 +495,7 @@ UNION ALL
                 try {
                     // The contract is opened here and always closed in finally, even when the send
                     // fails.
-                    licenseContract = (LicenseContract)OpenItem(licenseContractId, OpenStyle.Open);
+                    licenseContract = (LicenseContract)OpenItem(licenseContractId, OpenStyle.Normal);
                     await ExecuteAsInteractiveAsync<IInteractive>(i => licenseContract.SendLicenseRequest()).ConfigureAwait(true);
                 } finally {
                     if (!IsNullOrClosed(licenseContract)) {
@@ -508,7 +509,7 @@ UNION ALL
                 long licenseContractId = ReleasedContractId;
                 LicenseContract licenseContract = null;
                 try {
-                    licenseContract = (LicenseContract)OpenItem(licenseContractId, OpenStyle.Open);
+                    licenseContract = (LicenseContract)OpenItem(licenseContractId, OpenStyle.Normal);
                     await ExecuteAsInteractiveAsync<IInteractive>(i => licenseContract.RevokeLicenseRequest()).ConfigureAwait(true);
                 } finally {
                     if (!IsNullOrClosed(licenseContract)) {
@@ -1007,7 +1008,7 @@ ON p1.LicensePackage_NortavexId = p2.LicensePackage_NortavexId AND p1.LicensePac
             LicenseContract licenseContract = null;
 
             try {
-                licenseContract = (LicenseContract)OpenItem(licenseContractId, OpenStyle.Open);
+                licenseContract = (LicenseContract)OpenItem(licenseContractId, OpenStyle.Normal);
                 licenseContract.Properties["LicenseContract_Status_Dimension_ID"].Value = licenseContractStatusId;
                 licenseContract.SaveAndClose();
             } finally {

@@ -799,7 +799,7 @@ namespace Nortavex.Business.CRM.Activity
 
                         if (Properties["Activity_AssignedTo_Team_ID"].IsEmpty)
                         {
-                            Properties["Activity_Private_Dimension_ID"].Value = Dimensions.SecurityPrivate.Id;
+                            Properties["Activity_Private_Dimension_ID"].Value = Constants.Common.Dimensions.SecurityPrivate.Id;
                         }
                     }
 
@@ -813,7 +813,7 @@ namespace Nortavex.Business.CRM.Activity
                     {
                         if (Properties["Activity_AssignedTo_Team_ID"].IsEmpty)
                         {
-                            Properties["Activity_Private_Dimension_ID"].Value = Dimensions.SecurityPrivate.Id;
+                            Properties["Activity_Private_Dimension_ID"].Value = Constants.Common.Dimensions.SecurityPrivate.Id;
                         }
                     }
                     else
@@ -821,7 +821,7 @@ namespace Nortavex.Business.CRM.Activity
                         // Turning confidential off returns privacy to the account's security
                         // setting. Without an account it stays private.
                         Properties["Activity_Private_Dimension_ID"].Value = CurrentEmailAccountInfo?.SecurityId
-                            ?? Dimensions.SecurityPrivate.Id;
+                            ?? Constants.Common.Dimensions.SecurityPrivate.Id;
                     }
 
                     SetSendAsConfidentialCheckBox();

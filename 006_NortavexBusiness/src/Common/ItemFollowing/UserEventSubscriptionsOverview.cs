@@ -231,7 +231,7 @@ WHERE UserItemAssignmentSubscription_User_ID = {Portal.User.ID}";
             }
             else if (Key == CancelActionKey)
             {
-                DialogResult = BW2DialogResult.No;
+                DialogResult = BW2DialogResult.Cancel;
                 Close();
             }
         }
@@ -368,7 +368,7 @@ AND ({string.Join(" OR ", toDelete.Select(x => $"(UserItemAssignmentSubscription
             if (userCreateSubscriptions.SetEquals(selectedCreateSubscriptions) &&
                 userAssignmentSubscriptions.SetEquals(selectedAssignmentSubscriptions))
             {
-                DialogResult = BW2DialogResult.No;
+                DialogResult = BW2DialogResult.Cancel;
                 return true;
             }
 
@@ -382,7 +382,7 @@ AND ({string.Join(" OR ", toDelete.Select(x => $"(UserItemAssignmentSubscription
             }
             else if (res == YesNoCancelResult.No)
             {
-                DialogResult = BW2DialogResult.No;
+                DialogResult = BW2DialogResult.Cancel;
                 return true;
             }
 

@@ -125,7 +125,7 @@ AND ( FinancialAccount_Saldo_BC <> 0)"
                                                                               , timeStamp1
                                                                               , timeStamp2
                                                                               , companyId
-                                                                              , Dimensions.FinancialDocumentStatusReleased.Id
+                                                                              , Constants.Finance.Dimensions.FinancialDocumentStatusReleased.Id
                                                                               , chartOfAccountsId
                                                                               , Objects.GeneralLedgerEntry.Id
                                                                               , Objects.GeneralLedgerGrouping.Id

@@ -68,7 +68,7 @@ AND
 AND
     FinancialAccountStructure_AccountChart_Dimension_ID = {chartOfAccountsId}
 AND
-    FinancialDocument_Status_Dimension_ID={Dimensions.FinancialDocumentStatusReleased.Id}
+    FinancialDocument_Status_Dimension_ID={Constants.Finance.Dimensions.FinancialDocumentStatusReleased.Id}
 AND
   (SalesDocument_Status_Dimension_ID = [{{GetItemIDbyGuid(dc47d658-b927-4643-8244-f166baed424a)}}][{{-- Status Debtor--}}] OR (SalesDocument_Status_Dimension_ID = [{{GetItemIDbyGuid(b255a3d1-216c-43ec-9466-9b1942cd32de)}}][{{-- Status Closed--}}] AND SalesDocument_DateClearing IS NOT NULL  AND SalesDocument_DatePayment IS NOT NULL ))
 AND

@@ -1,6 +1,7 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
+using ToolBar = OblaTec.BW2Browser.Controls.ToolBar;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.JobEngine;
 using OblaTec.BW2Browser.Tools;

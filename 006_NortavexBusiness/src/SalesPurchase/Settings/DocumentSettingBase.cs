@@ -94,9 +94,9 @@ namespace Nortavex.Business.SalesPurchase.Settings
             // Only the weblink delivery type is excluded from selection. A value that is already
             // weblink is reset to 0, because the rule alone would leave it in place.
             Properties[deliveryTypeDimensionPropertyName].UserValidationRuleSQL =
-                $"Dimension_ID <> {Dimensions.InvoiceDeliveryTypeWeblink.Id}";
+                $"Dimension_ID <> {Constants.Sales.Dimensions.InvoiceDeliveryTypeWeblink.Id}";
             if (Properties[deliveryTypeDimensionPropertyName].ValueAsInt64 ==
-                Dimensions.InvoiceDeliveryTypeWeblink.Id)
+                Constants.Sales.Dimensions.InvoiceDeliveryTypeWeblink.Id)
             {
                 Properties[deliveryTypeDimensionPropertyName].Value = 0;
             }

@@ -43,7 +43,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
                         $" Expecting [{command.PaymentOrderId}]");
 
                 document.Properties["PurchaseDocument_Date"].ManagedValue = command.PaymentDate;
-                document.Properties["PurchaseDocument_Invoice_Status_Dimension_ID"].ManagedValue = Dimensions.InvoiceStatusComplete.Id;
+                document.Properties["PurchaseDocument_Invoice_Status_Dimension_ID"].ManagedValue = Constants.Purchase.Dimensions.InvoiceStatusComplete.Id;
                 // The rate depends on the company currency and the command's bank rate, so it is
                 // computed per call rather than copied from the draft.
                 document.Properties["PurchaseDocument_Input_CurrencyRate"].ManagedValue = this.GetInputCurrencyRate(command, document);

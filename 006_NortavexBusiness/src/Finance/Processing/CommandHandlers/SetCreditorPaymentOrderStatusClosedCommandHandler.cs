@@ -21,7 +21,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
             BusinessItem paymentOrder = this.Portal.OpenItem(command.PaymentOrderId, BusinessItem.OpenStyle.OpenForWrite, null);
             try
             {
-                paymentOrder.Properties["PaymentOrder_Status_Dimension_ID"].ManagedValue = Dimensions.PaymentOrderStatusClosed.Id;
+                paymentOrder.Properties["PaymentOrder_Status_Dimension_ID"].ManagedValue = Constants.Purchase.Dimensions.PaymentOrderStatusClosed.Id;
                 paymentOrder.SaveAndCloseToDBScript(context.DbScript, false);
             }
             finally

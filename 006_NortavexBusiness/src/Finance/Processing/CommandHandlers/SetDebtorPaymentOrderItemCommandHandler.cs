@@ -26,7 +26,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
                 var paymentOrderStatus = paymentOrder.Properties["PaymentOrder_Status_Dimension_ID"].ValueAsInt64;
                 // Line statuses may only change while the order is Released; any other order
                 // status throws.
-                if (paymentOrderStatus != Dimensions.PaymentOrderStatusReleased.Id)
+                if (paymentOrderStatus != Constants.Sales.Dimensions.PaymentOrderStatusReleased.Id)
                 {
                     throw new InvalidOperationException(
                         $"Payment order [{paymentOrder.Properties["PaymentOrder_Name"].ValueAsString}]" +
