@@ -9,7 +9,7 @@ using OblaTec.BusinessSuite.Financials.Budgets;
 using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using Nortavex.Business.ERP.SalesTargets.Aggregation;
 using Nortavex.Utils;
-using Constants = Nortavex.Constants;
+using Constants = Nortavex.Business.Constants;
 
 namespace Nortavex.Business.ERP.SalesTargets
 {

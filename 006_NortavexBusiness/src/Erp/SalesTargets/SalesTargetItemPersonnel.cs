@@ -7,7 +7,7 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Financials.Budgets;
 using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
 using Nortavex.Utils;
-using Constants = Nortavex.Constants;
+using Constants = Nortavex.Business.Constants;
 
 namespace Nortavex.Business.ERP.SalesTargets
 {

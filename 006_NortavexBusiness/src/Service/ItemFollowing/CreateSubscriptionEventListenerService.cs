@@ -13,8 +13,9 @@ using Nortavex;
 using Nortavex.Business.Common.ItemFollowing;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Diagnostics.Extensions;
+using Nortavex.ObjectModel;
 
-using Constants = Nortavex.Constants;
+using Constants = Nortavex.Business.Constants;
 
 namespace Nortavex.Business.Service.ItemFollowing
 {

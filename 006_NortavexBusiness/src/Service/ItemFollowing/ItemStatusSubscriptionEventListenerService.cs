@@ -16,7 +16,7 @@ using Nortavex.BW2Client.Extensions;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
 
-using Constants = Nortavex.Constants;
+using Constants = Nortavex.Business.Constants;
 
 namespace Nortavex.Business.Service.ItemFollowing
 {

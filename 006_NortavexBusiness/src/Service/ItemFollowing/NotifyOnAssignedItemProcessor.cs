@@ -9,7 +9,7 @@ using Nortavex;
 using Nortavex.Business.Common.ItemFollowing;
 using Nortavex.ObjectModel;
 
-using Constants = Nortavex.Constants;
+using Constants = Nortavex.Business.Constants;
 
 namespace Nortavex.Business.Service.ItemFollowing
 {

@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
+using Nortavex.Utils;
 
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
