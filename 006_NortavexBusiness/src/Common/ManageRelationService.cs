@@ -146,7 +146,7 @@ public class ManageRelationService : IManageRelationService
         {
             // Setting Cancel before rethrowing tells the multi-item caller to stop instead of
             // repeating the action for the next record.
-            actionMenuItem.ActionCallerInfo.MultiActionAnswer = Forms.MessageBoxButton._Cancel;
+            actionMenuItem.ActionCallerInfo.MultiActionAnswer = OblaTec.BW2Browser.Forms.MessageBoxButton.Cancel;
             throw;
         }
     }

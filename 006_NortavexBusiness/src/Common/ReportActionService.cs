@@ -95,11 +95,11 @@ namespace Nortavex.Business.Common
                     CheckPermissionAndInvokeReport(reportGuid, boi, itemId, inDesignMode, relatedItemIds, relatedItemIds);
                     // Cancel stops the multi-item caller, so the report runs once for the whole
                     // selection rather than once per record.
-                    actionMenuItem.ActionCallerInfo.MultiActionAnswer = Forms.MessageBoxButton._Cancel;
+                    actionMenuItem.ActionCallerInfo.MultiActionAnswer = OblaTec.BW2Browser.Forms.MessageBoxButton.Cancel;
                     break;
                 case ReportOrientation.Landscape:
                     CheckPermissionAndInvokeReport(reportGuid, boi, itemId, inDesignMode, null, null);
-                    actionMenuItem.ActionCallerInfo.MultiActionAnswer = Forms.MessageBoxButton._Cancel;
+                    actionMenuItem.ActionCallerInfo.MultiActionAnswer = OblaTec.BW2Browser.Forms.MessageBoxButton.Cancel;
                     break;
                 default:
                     break;

@@ -25,7 +25,7 @@ namespace Nortavex.Business.Licensing
             // Only the OK button sets the dialog result; any other way of closing leaves it unset.
             if (sender.Name == "btnOk" && e.Name == "Click")
             {
-                DialogResult = BW2DialogResult.Ok;
+                DialogResult = BW2DialogResult.OK;
             }
         }
     }

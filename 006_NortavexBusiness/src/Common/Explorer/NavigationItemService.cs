@@ -628,7 +628,7 @@ namespace Nortavex.Business.Common.Explorer
                                     Image = explorerController.Item.Portal.Images.GetImage("false", new Size(16, 16)),
                                     Action = async i =>
                                     {
-                                        var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInWriteMode);
+                                        var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite);
                                         try
                                         {
                                             item.Properties["Dimension_Active"].Value = false;
@@ -647,7 +647,7 @@ namespace Nortavex.Business.Common.Explorer
                                     Image = explorerController.Item.Portal.Images.GetImage("true", new Size(16, 16)),
                                     Action = async i =>
                                     {
-                                        var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInWriteMode);
+                                        var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite);
                                         try
                                         {
                                             item.Properties["Dimension_Active"].Value = true;

@@ -55,9 +55,9 @@ namespace Nortavex.Business.Common.ItemFollowing
             userCreateSubscriptions = GetUserCreateSubscriptions();
             userAssignmentSubscriptions = GetUserAssignmentSubscriptions();
 
-            // Ignore marks the dialog as not yet closed through Save or Cancel. OnCheckForSave
-            // only asks about unsaved changes while it is still Ignore.
-            DialogResult = BW2DialogResult.Ignore;
+            // None marks the dialog as not yet closed through Save or Cancel. OnCheckForSave
+            // only asks about unsaved changes while it is still None.
+            DialogResult = BW2DialogResult.None;
         }
 
         protected override void OnFillToolBar()
@@ -223,10 +223,10 @@ WHERE UserItemAssignmentSubscription_User_ID = {Portal.User.ID}";
             base.OnMenuItemClick(Key, button);
             if (Key == SaveActionKey)
             {
-                // Changes are written before the result is set to Yes. Once it is Yes,
+                // Changes are written before the result is set to OK. Once it is OK,
                 // OnCheckForSave no longer asks on close.
                 Process();
-                DialogResult = BW2DialogResult.Yes;
+                DialogResult = BW2DialogResult.OK;
                 Close();
             }
             else if (Key == CancelActionKey)
@@ -352,7 +352,7 @@ AND ({string.Join(" OR ", toDelete.Select(x => $"(UserItemAssignmentSubscription
         /// </summary>
         protected override void OnCheckForSave(ref bool DontSave, ref bool Cancel)
         {
-            if (DialogResult == BW2DialogResult.Ignore && !CheckSaveLocal())
+            if (DialogResult == BW2DialogResult.None && !CheckSaveLocal())
             {
                 Cancel = true;
             }
@@ -389,7 +389,7 @@ AND ({string.Join(" OR ", toDelete.Select(x => $"(UserItemAssignmentSubscription
             // The baseline sets are not updated here. The dialog closes with Yes right after.
             ProcessDifference(selectedCreateSubscriptions, selectedAssignmentSubscriptions);
 
-            DialogResult = BW2DialogResult.Yes;
+            DialogResult = BW2DialogResult.OK;
             return true;
         }
     }

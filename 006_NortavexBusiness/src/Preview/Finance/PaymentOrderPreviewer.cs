@@ -32,7 +32,7 @@ WHERE PaymentOrder_ID = @selectedItemId";
             new Dictionary<PaymentOrderTypeEnum, string>
             {
                 {
-                    PaymentOrderTypeEnum.Purchase, @"
+                    PaymentOrderTypeEnum.Creditor, @"
 SELECT 
 	PurchaseDocument_BOID,
 	PurchaseDocument_Priority_Dimension_ID,
@@ -54,7 +54,7 @@ JOIN terpPurchaseDocuments ON PurchasePaymentOrderItem_PurchaseDocument_ID = Pur
 WHERE PurchasePaymentOrderItem_PaymentOrder_ID = @selectedItemId"
                 },
                 {
-                    PaymentOrderTypeEnum.Sales, @"
+                    PaymentOrderTypeEnum.Debtor, @"
 SELECT 
     SalesDocument_BOID,
     SalesDocument_Priority_Dimension_ID,
@@ -132,7 +132,7 @@ WHERE SalesPaymentOrderItem_PaymentOrder_ID = @selectedItemId"
             // layout XML names the order type, and it picks both the items query and the row
             // mapper.
             paymentOrderType = ViewType.CustomLayoutInfo == null
-                ? PaymentOrderTypeEnum.Purchase
+                ? PaymentOrderTypeEnum.Creditor
                 : ViewType.CustomLayoutInfo.OuterXml.Deserialize<PaymentOrderTypeEnum>();
 
             // Built here rather than as a field initializer because the lambdas read DataProvider
@@ -143,7 +143,7 @@ WHERE SalesPaymentOrderItem_PaymentOrder_ID = @selectedItemId"
                 new Dictionary<PaymentOrderTypeEnum, Func<ITableRow, PaymentOrderItemModel>>
                 {
                     {
-                        PaymentOrderTypeEnum.Purchase, row =>
+                        PaymentOrderTypeEnum.Creditor, row =>
                             new PaymentOrderItemModel
                             {
                                 TypePictureName =
@@ -176,7 +176,7 @@ WHERE SalesPaymentOrderItem_PaymentOrder_ID = @selectedItemId"
                             }
                     },
                     {
-                        PaymentOrderTypeEnum.Sales, row =>
+                        PaymentOrderTypeEnum.Debtor, row =>
                             new PaymentOrderItemModel
                             {
                                 TypePictureName =

@@ -527,7 +527,7 @@ namespace  Nortavex.Business.Finance.Processing.ManualMatching
             }
             // The dialog closes with Ok only when execution succeeded; any exception above leaves
             // it open.
-            DialogResult = BW2DialogResult.Ok;
+            DialogResult = BW2DialogResult.OK;
         }
 
 

@@ -70,9 +70,9 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
             // GetItems throws KeyNotFoundException.
             statusFilterConditions = new Dictionary<ExpensesWidgetFilter, string>
             {
-                {ExpensesWidgetFilter.InProgress, $" Expense_Status_Dimension_ID = {Constants.CustomerServices.Dimensions.ExpenseStatusInProgress.Id}" },
+                {ExpensesWidgetFilter.Open, $" Expense_Status_Dimension_ID = {Constants.CustomerServices.Dimensions.ExpenseStatusInProgress.Id}" },
                 {ExpensesWidgetFilter.Submitted, $" Expense_Status_Dimension_ID = {Constants.CustomerServices.Dimensions.ExpenseStatusSubmitted.Id}" },
-                {ExpensesWidgetFilter.Processed, $" Expense_Status_Dimension_ID = {Constants.CustomerServices.Dimensions.ExpenseStatusProcessed.Id}" }
+                {ExpensesWidgetFilter.Closed, $" Expense_Status_Dimension_ID = {Constants.CustomerServices.Dimensions.ExpenseStatusProcessed.Id}" }
             };
 
             return await base.Init(businessItem, dataProvider);
@@ -94,9 +94,9 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
                 GetItemsFunc = GetItems,
                 FilterStatusCaptions = new Dictionary<ExpensesWidgetFilter, CaptionInfo>()
                 {
-                    {ExpensesWidgetFilter.InProgress, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Constants.CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id), new Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Constants.CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id) } },
+                    {ExpensesWidgetFilter.Open, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Constants.CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id), new Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Constants.CustomerServices.Dimensions.ExpenseReportStatusInProgress.Id) } },
                     {ExpensesWidgetFilter.Submitted, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Constants.CustomerServices.Dimensions.ExpenseStatusSubmitted.Id), new Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Constants.CustomerServices.Dimensions.ExpenseStatusSubmitted.Id) } },
-                    {ExpensesWidgetFilter.Processed, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Constants.CustomerServices.Dimensions.ExpenseStatusProcessed.Id), new Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Constants.CustomerServices.Dimensions.ExpenseStatusProcessed.Id) } }
+                    {ExpensesWidgetFilter.Closed, new CaptionInfo { Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(Constants.CustomerServices.Dimensions.ExpenseStatusProcessed.Id), new Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Cache.GetItemTextMedium(Constants.CustomerServices.Dimensions.ExpenseStatusProcessed.Id) } }
                 },
                 FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new Size(16, 16), ImageCache.MatchingRule.BestMatch),
                 OpenItemAction = OpenItem,

@@ -52,7 +52,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.ServiceManage
             // filter value having an entry, or the lookup throws.
             filterConditions = new Dictionary<QuestionsWidgetFilter, string>
             {
-                { QuestionsWidgetFilter.NoResponde, "Question_IsDeleted = 0 and Question_AnswersCount = 0" },
+                { QuestionsWidgetFilter.NoAnswers, "Question_IsDeleted = 0 and Question_AnswersCount = 0" },
                 { QuestionsWidgetFilter.All, "Question_IsDeleted = 0" }
             };
 
@@ -67,7 +67,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.ServiceManage
             info.FilterCaptions = new Dictionary<QuestionsWidgetFilter, CaptionInfo>
             {
                 {
-                    QuestionsWidgetFilter.NoResponde,
+                    QuestionsWidgetFilter.NoAnswers,
                     new CaptionInfo
                     {
                         Image = BusinessItem.Portal.Images.GetImage("ClbCalendarDayOne",new System.Drawing.Size(16, 16)) as System.Drawing.Image,
