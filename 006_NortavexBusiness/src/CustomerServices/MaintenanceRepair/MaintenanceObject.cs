@@ -1,5 +1,6 @@
 using System;
 using System.Data;
+using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Controls;
@@ -83,7 +84,7 @@ WHERE FinancialDocument_ID = {openingDocumentId}")
                 new BackgroundProcessSettings
                 {
                     Title = nameof(CreateDepreciationTransactions),
-                    KeepOpenOptions = BackgroundProcessKeepOpenOptions.OnError | BackgroundProcessKeepOpenOptions.OnException,
+                    KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed,
                     IsAutoDispose = true,
                     IsAllowCancel = true
                 },

@@ -55,12 +55,12 @@ namespace Nortavex.Business.ERP.SalesTargets
             if (ID != 0)
                 return; // Skip if not newly created object
 
-            if (!KnowledgeDesktopUtils.CurrentCompanySelectorCache.Instance.Enabled)
+            if (!OblaTec.BusinessSuite.KnowledgeDesktopUtils.CurrentCompanySelectorCache.Instance.Enabled)
                 return; // Skip if company cluster module is not active
             
             try
             {
-                var cache = KnowledgeDesktopUtils.CurrentCompanySelectorCache.Instance;
+                var cache = OblaTec.BusinessSuite.KnowledgeDesktopUtils.CurrentCompanySelectorCache.Instance;
                 var currentCompanyId = cache.CurrentUserCompany;
                 // The company is preset only when the user holds sales-cluster permission for it.
                 // Otherwise the field stays empty for the user to choose.

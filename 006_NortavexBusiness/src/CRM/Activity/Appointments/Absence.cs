@@ -3,6 +3,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.WorkCalendars;
+using OblaTec.BusinessSuite.Extensions;
 using Nortavex.Business;
 using Nortavex.Business.CRM.Activity;
 using Nortavex.Business.ResourceDisposition;

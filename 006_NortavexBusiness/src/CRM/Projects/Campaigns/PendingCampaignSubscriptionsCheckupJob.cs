@@ -53,9 +53,9 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
 			var command = $@"SELECT CampaignTarget_ID 
 FROM terpCampaignTargets
 WHERE
-(CampaignTarget_SubscriptionStatus = {(byte)SubscriptionStatus.WaitingStartConfirmation} AND DATEADD(day, {timeoutDays}, CampaignTarget_DateStart) < GETDATE())
+(CampaignTarget_SubscriptionStatus = {(byte)CampaignTargetSubscriptionStatus.SubscriptionPending} AND DATEADD(day, {timeoutDays}, CampaignTarget_DateStart) < GETDATE())
 OR 
-(CampaignTarget_SubscriptionStatus = {(byte)SubscriptionStatus.WaitingEndConfirmation} AND DATEADD(day, {timeoutDays}, CampaignTarget_DateEnd) < GETDATE())";
+(CampaignTarget_SubscriptionStatus = {(byte)CampaignTargetSubscriptionStatus.CancellationPending} AND DATEADD(day, {timeoutDays}, CampaignTarget_DateEnd) < GETDATE())";
 
 			var targetIds = Portal.GetTable(command).GetTableRows().Select(r => r.AsInt64("CampaignTarget_ID")).ToList();
 
