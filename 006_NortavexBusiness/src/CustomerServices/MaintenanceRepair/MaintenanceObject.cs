@@ -12,7 +12,7 @@ using System.Diagnostics;
 using Nortavex.Business.Finance.FixedAssets;
 using Nortavex.Workflows;
 using System.Linq;
-using Constants=OblaTec.BusinessSuite.Constants;
+using Constants = Nortavex.Business.Constants;
 using Control=OblaTec.BW2Browser.Forms.Control;
 using System.Threading.Tasks;
 using System.Threading;

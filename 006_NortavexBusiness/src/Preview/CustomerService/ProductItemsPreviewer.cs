@@ -14,7 +14,7 @@ using Nortavex.Previews.Previewer.ListOfItems.Grid;
 using static Nortavex.Shared.Capabilities.Constants;
 using static Nortavex.Shared.Capabilities.Constants.Sales;
 using Capabilities = Nortavex.Shared.Capabilities.Capabilities;
-using Constants = Nortavex.Shared.Capabilities.Constants;
+using Constants = Nortavex.Business.Constants;
 using ObjectsProject = Nortavex.Shared.Objects.Project;
 
 namespace Nortavex.Business.Preview.CustomerService

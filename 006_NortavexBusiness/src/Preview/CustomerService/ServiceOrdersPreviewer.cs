@@ -11,7 +11,7 @@ using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
 using static Nortavex.Shared.Capabilities.Constants;
 using Capabilities = Nortavex.Shared.Capabilities.Capabilities;
-using Constants = Nortavex.Shared.Capabilities.Constants;
+using Constants = Nortavex.Business.Constants;
 using FieldNames = Nortavex.Shared.Capabilities.Constants.CustomerServices.Fields;
 using ObjectsProject = Nortavex.Shared.Objects.Project;
 
