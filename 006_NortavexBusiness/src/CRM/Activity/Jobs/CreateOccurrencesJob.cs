@@ -48,7 +48,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
                 {
                     Results["Exception"] = ex.ToString();
                     Results["Exception.StackTrace"] = ex.StackTrace;
-                    UpdateJob(ex.Message, icon: JobNotificationIcon.ID.Error);
+                    UpdateJob(ex.Message, JobNotificationIconID: JobNotificationIcon.ID.Error);
                 }
                 catch
                 {

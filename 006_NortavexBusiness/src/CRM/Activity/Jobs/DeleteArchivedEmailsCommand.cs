@@ -68,7 +68,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             {
                 ErrorText = ex.Message;
                 trace.TraceEvent(TraceEventType.Error, 1000, $"Deleting archived emails failed due to an unexpected error: {ex}");
-                UpdateJob("Failed", icon: JobNotificationIcon.ID.Error);
+                UpdateJob("Failed", JobNotificationIconID: JobNotificationIcon.ID.Error);
                 RescheduleFromNow = TimeSpan.FromSeconds(RescheduleInTwoHoursInSeconds);
             }
         }
@@ -81,7 +81,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             {
                 ErrorText = $"Server archive directory {serverArchivePath} does not exist. Archiving operation has been cancelled.";
                 trace.TraceEvent(TraceEventType.Error, 1000, ErrorText);
-                UpdateJob("Archive directory does not exist", icon: JobNotificationIcon.ID.Error);
+                UpdateJob("Archive directory does not exist", JobNotificationIconID: JobNotificationIcon.ID.Error);
 
                 return null;
             }
