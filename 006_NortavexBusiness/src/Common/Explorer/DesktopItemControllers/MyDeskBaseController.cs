@@ -107,7 +107,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
                     }
                 },
                 {
-                    DateRangeFilter.Later,
+                    DateRangeFilter.LaterNextWeek,
                     new CaptionInfo
                     {
                         Image = BusinessItem.Portal.Images.GetImage("ClbAppointmentsAll",

@@ -61,10 +61,10 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
             filterConditions =
                 new Dictionary<DateRangeFilter, string>
                 {
-                    { DateRangeFilter.Past, $"CAST(SalesRoutePlan_Date AS DATE) <= {businessItem.Portal.DBHelper.GetTimeStamp(DateTime.Today, DateFormat.ShortDate)}" },
-                    { DateRangeFilter.Current, $"CAST(SalesRoutePlan_Date AS DATE) BETWEEN {businessItem.Portal.DBHelper.GetTimeStamp(weekStart, DateFormat.ShortDate)} AND {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd, DateFormat.ShortDate)}" },
-                    { DateRangeFilter.Next, $"CAST(SalesRoutePlan_Date AS DATE) BETWEEN {businessItem.Portal.DBHelper.GetTimeStamp(weekStart.AddDays(7), DateFormat.ShortDate)} AND {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd.AddDays(7), DateFormat.ShortDate)}"},
-                    { DateRangeFilter.SubNext, $"CAST(SalesRoutePlan_Date AS DATE) > {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd.AddDays(7), DateFormat.ShortDate)}"},
+                    { DateRangeFilter.Today, $"CAST(SalesRoutePlan_Date AS DATE) <= {businessItem.Portal.DBHelper.GetTimeStamp(DateTime.Today, DateFormat.ShortDate)}" },
+                    { DateRangeFilter.ThisWeek, $"CAST(SalesRoutePlan_Date AS DATE) BETWEEN {businessItem.Portal.DBHelper.GetTimeStamp(weekStart, DateFormat.ShortDate)} AND {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd, DateFormat.ShortDate)}" },
+                    { DateRangeFilter.NextWeek, $"CAST(SalesRoutePlan_Date AS DATE) BETWEEN {businessItem.Portal.DBHelper.GetTimeStamp(weekStart.AddDays(7), DateFormat.ShortDate)} AND {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd.AddDays(7), DateFormat.ShortDate)}"},
+                    { DateRangeFilter.LaterNextWeek, $"CAST(SalesRoutePlan_Date AS DATE) > {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd.AddDays(7), DateFormat.ShortDate)}"},
                 };
 
             return await base.Init(businessItem, dataProvider);

@@ -41,7 +41,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
                 { DateRangeFilter.Today, GetDateSqlCondition( null, today.AddDays(1) ) },
                 { DateRangeFilter.ThisWeek, GetDateSqlCondition( firstDateOfWeek, firstDateOfWeek.AddDays(NumberOfDaysInWeek) ) },
                 { DateRangeFilter.NextWeek, GetDateSqlCondition( firstDateOfWeek.AddDays(NumberOfDaysInWeek), firstDateOfWeek.AddDays(NumberOfDaysInWeek*2) ) },
-                { DateRangeFilter.Later, GetDateSqlCondition( firstDateOfWeek.AddDays(NumberOfDaysInWeek*2), null ) },
+                { DateRangeFilter.LaterNextWeek, GetDateSqlCondition( firstDateOfWeek.AddDays(NumberOfDaysInWeek*2), null ) },
             };
             // Builds a half-open range on Activity_DateStart; either bound may be left open, but
             // not both.
