@@ -435,7 +435,7 @@ namespace Nortavex.Business.EmailAccount
                     message += (Environment.NewLine + Environment.NewLine) + 
                                string.Join(Environment.NewLine,
                                    chain.ChainStatus.Select(x => x.StatusInformation.Trim()));
-                if (Ask<IInteractive>(YesNoResult.No, message) != YesNoResult.Yes)
+                if (Ask(YesNoResult.No, message) != YesNoResult.Yes)
                     return;
             }
             var email = Properties["EmailAccount_Email"].ValueAsString;

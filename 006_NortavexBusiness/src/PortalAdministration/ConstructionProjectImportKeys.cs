@@ -43,7 +43,7 @@ namespace Nortavex.Business.PortalAdministration
                 // ask for permission to delete
                 var promptName = ids.Length > 1 ? "BW2ItemsDeletePrompt" : "BW2ItemDeletePrompt";
                 // No is the default answer, and No aborts the delete before anything runs.
-                var result = Ask<IInteractive>(YesNoResult.No, promptName);
+                var result = Ask(YesNoResult.No, promptName);
                 if (result == YesNoResult.No) return;
 
                 Tuple<string, string> mapping;

@@ -67,7 +67,7 @@ namespace Nortavex.Business.CRM.Activity
                     }
 
                     // The default answer is No, so dismissing the prompt rejects the certificate.
-                    if (this.Ask<OblaTec.BW2Browser.IInteractive>(OblaTec.BW2Browser.YesNoResult.No, query, "Prime", false, null, null) != OblaTec.BW2Browser.YesNoResult.Yes)
+                    if (this.Ask(OblaTec.BW2Browser.YesNoResult.No, query, "Prime", false, null, null) != OblaTec.BW2Browser.YesNoResult.Yes)
                         return;
                 }
 

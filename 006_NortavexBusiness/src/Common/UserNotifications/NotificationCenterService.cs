@@ -573,7 +573,7 @@ WHERE
             {
                 // Each rule runs in the controller item's interactive context, so any DB access
                 // happens as this user's session.
-                await controller.Item.ExecuteAsInteractiveAsync<IInteractive>(async i =>
+                await controller.Item.ExecuteAsInteractiveAsync(async i =>
                 {
                     foreach (var rule in checkRules)
                     {

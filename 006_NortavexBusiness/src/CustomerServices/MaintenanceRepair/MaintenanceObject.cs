@@ -280,7 +280,7 @@ AND FinancialAccount_ItemSecurityActive = 1 AND NOT EXISTS (
 
         private async void SetAvatar()
         {
-            await ExecuteAsInteractiveAsync<IInteractive>(async _ =>
+            await ExecuteAsInteractiveAsync(async _ =>
             {
                 var avaCtrl = (Picture)Host["Avatar"];
                 if (avaCtrl != null)

@@ -144,7 +144,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
         [CallableAction(CallableActionMode.Interactive)]
         public void ScheduleService()
         {
-            ExecuteAsInteractive<IInteractive>(i =>
+            ExecuteAsInteractive(i =>
                                      {
                                          var scheduler =
                                              ContainerFactory.GetItem<Scheduling.IMaintenanceServiceScheduler>();
@@ -271,7 +271,7 @@ WHERE [MaintenanceServiceOccurrence_MaintenanceObjectService_ID] = {0}", ID);
                 return;
             }
 
-            ExecuteAsInteractive<IInteractive>(i =>
+            ExecuteAsInteractive(i =>
                                      {
                                          Properties[PropertyNameForEndDate].ReadOnly =
                                              Properties[PropertyNameForIsPermanently].ValueAsBoolean;
@@ -311,7 +311,7 @@ WHERE [MaintenanceServiceOccurrence_MaintenanceObjectService_ID] = {0}", ID);
             var isValid = false;
             var value = NewValue;
 
-            ExecuteAsInteractive<IInteractive>(i => isValid = func(i, sender, value));
+            ExecuteAsInteractive(i => isValid = func(i, sender, value));
 
             cancel = !isValid;
         }
@@ -342,7 +342,7 @@ WHERE [MaintenanceServiceOccurrence_MaintenanceObjectService_ID] = {0}", ID);
             {
                 SuppressPropertyChanged = true;
 
-                this.ExecuteAsInteractive<IInteractive>(i => action(i, sender, OldValue));
+                this.ExecuteAsInteractive(i => action(i, sender, OldValue));
             }
             finally
             {

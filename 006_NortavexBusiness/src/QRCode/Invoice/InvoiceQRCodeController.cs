@@ -91,7 +91,7 @@ namespace Nortavex.Business.QRCode.Invoice
                     // ExecuteAsInteractive is expected to surface the thrown LocalizableException
                     // to the user. isValid stays false whenever a check throws.
                     bool isValid = false;
-                    item.ExecuteAsInteractive<IInteractive>(_ =>
+                    item.ExecuteAsInteractive(_ =>
                     {
                         if (modelItem == null)
                         {
@@ -109,7 +109,7 @@ namespace Nortavex.Business.QRCode.Invoice
                 },
                 Action = modelItem =>
                 {
-                    item.ExecuteAsInteractive<IInteractive>(_ =>
+                    item.ExecuteAsInteractive(_ =>
                     {
                         Update(modelItem, updateAction);
                     });
@@ -119,7 +119,7 @@ namespace Nortavex.Business.QRCode.Invoice
                     // Returns true only when the browse changed the account, so the view knows
                     // whether to refresh.
                     bool hasChanges = false;
-                    item.ExecuteAsInteractive<IInteractive>(_ =>
+                    item.ExecuteAsInteractive(_ =>
                     {
                         var invoice = items[modelItem];
                         MessageBoxButton button = default;
@@ -148,7 +148,7 @@ namespace Nortavex.Business.QRCode.Invoice
                 CreateAccountAction = modelItem =>
                 {
                     bool hasChanges = false;
-                    item.ExecuteAsInteractive<IInteractive>(_ =>
+                    item.ExecuteAsInteractive(_ =>
                     {
                         // The account form is created unsaved and prefilled from the creditor. The
                         // finally block closes it whether or not the user saved.

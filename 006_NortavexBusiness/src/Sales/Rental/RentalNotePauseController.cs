@@ -92,7 +92,7 @@ namespace Nortavex.Business.Sales.Rental
 
                 if (rentalNote.Save())
                 {
-                    if (rentalNote.Ask<IInteractive>(YesNoResult.Yes, "BW2ItemDeletePrompt", "BW2ItemDeleteTitle") == YesNoResult.Yes)
+                    if (rentalNote.Ask(YesNoResult.Yes, "BW2ItemDeletePrompt", "BW2ItemDeleteTitle") == YesNoResult.Yes)
                     {
                         // Read before unlocking, while the grid selection is still the one the
                         // user confirmed.

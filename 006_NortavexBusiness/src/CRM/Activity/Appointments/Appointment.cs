@@ -949,7 +949,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                 {
                     // Only an existing series warns before it is rebuilt; a new pattern has
                     // nothing to lose.
-                    if (this.RecurrenceId != 0 && this.Ask<IInteractive>(OkCancelResult.Ok, "Appointment.DeleteRecurrenceWarning") == OkCancelResult.Cancel)
+                    if (this.RecurrenceId != 0 && this.Ask(OkCancelResult.Ok, "Appointment.DeleteRecurrenceWarning") == OkCancelResult.Cancel)
                     {
                         throw new BW2CancelledByUserException("UserCancelledAction");
                     }
@@ -1297,7 +1297,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                 throw new BW2CancelledException("AppointmentAttendee.DeleteRestriction");
             }
             if (this.attendees.CurrentAttendees.Any()
-                && this.Ask<IInteractive>(YesNoResult.Yes, "Appointment.HasParticipantsDeleteAnyway", "Appointment.HasParticipantsDeleteAnywayTitle") == YesNoResult.No)
+                && this.Ask(YesNoResult.Yes, "Appointment.HasParticipantsDeleteAnyway", "Appointment.HasParticipantsDeleteAnywayTitle") == YesNoResult.No)
             {
                 return; // follow algorithm as Browser.BusinessItem base call
             }

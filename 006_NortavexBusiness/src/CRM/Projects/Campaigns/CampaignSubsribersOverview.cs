@@ -24,7 +24,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                 var selectedSubsriberIds = ((TreeGrid) sender).GetSelectedIDs();
 
                 if (selectedSubsriberIds.Any() &&
-                    Ask<IInteractive>(YesNoResult.Yes, "deletecampaignsubscriber", "Delete") == YesNoResult.Yes)
+                    Ask(YesNoResult.Yes, "deletecampaignsubscriber", "Delete") == YesNoResult.Yes)
                 {
                     // The deletion is queued to run after this event handler returns, so the
                     // confirmation dialog and menu event finish before the long-running loop

@@ -492,7 +492,7 @@ namespace  Nortavex.Business.Finance.Processing.ManualMatching
             var message = new LocalizableMessage("ExecuteBuilderInWizardConfirmation", "Confirm the following selection action: [{action}]");
             message.SetString("action", LocalizableMessageTranslator.Translate(model.Caption));
             // Nothing is built or executed unless the user answers Yes.
-            if (Ask<IInteractive>(YesNoResult.Yes, LocalizableMessageTranslator.Translate(message), "Prime") != YesNoResult.Yes)
+            if (Ask(YesNoResult.Yes, LocalizableMessageTranslator.Translate(message), "Prime") != YesNoResult.Yes)
                 return;
 
             try
