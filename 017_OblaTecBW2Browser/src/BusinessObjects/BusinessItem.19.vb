@@ -123,6 +123,11 @@ Namespace BusinessObjects
             Await IInteractiveHelper.ExecuteAsInteractiveAsync(Of TInteractive)(Me.GetInteractive(Of TInteractive)(), action, If(component, Me))
         End Function
 
+        ''' <summary>The same on the interactive registered for IInteractive (callers that name no type).</summary>
+        Public Function ExecuteAsInteractiveAsync(ByVal action As Func(Of IInteractive, Task), Optional ByVal component As Object = Nothing) As Task
+            Return ExecuteAsInteractiveAsync(Of IInteractive)(action, component)
+        End Function
+
     End Class
 
 

@@ -234,6 +234,17 @@ Namespace BusinessObjects
             ' When no component is given, the action runs with this item as its component.
             IInteractiveHelper.ExecuteAsInteractive(Me.GetInteractive(Of TInteractive)(), action, If(component, Me))
         End Sub
+        ''' <summary>The same on the interactive registered for IInteractive (callers that name no type).</summary>
+        Public Sub ExecuteAsInteractive(action As Action(Of IInteractive), Optional component As Object = Nothing)
+            ExecuteAsInteractive(Of IInteractive)(action, component)
+        End Sub
+        ''' <summary>Ask(Of IInteractive), for callers that name no interactive type.</summary>
+        Public Function Ask(defaultResult As YesNoResult, message As String, Optional title As String = "Prime", Optional isExclamation As Boolean = False, Optional replaceTable As IDictionary = Nothing, Optional buttonCaptions As IEnumerable(Of String) = Nothing) As YesNoResult
+            Return Ask(Of IInteractive)(defaultResult, message, title, isExclamation, replaceTable, buttonCaptions)
+        End Function
+        Public Function Ask(defaultResult As OkCancelResult, message As String, Optional title As String = "Prime", Optional isExclamation As Boolean = False, Optional replaceTable As IDictionary = Nothing, Optional buttonCaptions As IEnumerable(Of String) = Nothing) As OkCancelResult
+            Return Ask(Of IInteractive)(defaultResult, message, title, isExclamation, replaceTable, buttonCaptions)
+        End Function
         ''' <summary>
         ''' The default result and the texts are passed through unchanged. How the question is
         ''' shown, and whether the default is used without asking, is up to the interactive type.

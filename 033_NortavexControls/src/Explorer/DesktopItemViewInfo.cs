@@ -18,6 +18,6 @@ namespace Nortavex.Controls.Explorer
             NavigationItem = navigationItem;
         }
 
-        public IInteractiveContext BusinessItem { get; set; }
+        public OblaTec.BW2Browser.BusinessObjects.BusinessItem BusinessItem { get; set; }
     }
 }
