@@ -12,6 +12,19 @@ namespace Nortavex.Controls.Explorer
 
         private IEnumerable<DesktopItemActionInfo> actions;
 
+        public DesktopItemInfo()
+        {
+        }
+
+        /// <summary>
+        /// The widget and the navigation item its open button leads to.
+        /// </summary>
+        public DesktopItemInfo(IDesktopItem desktopItem, NavigationItemInfo navigationItem)
+        {
+            Instance = desktopItem;
+            NavigationItem = navigationItem;
+        }
+
         /// <summary>
         /// GUID text; the dock panel's ID.
         /// </summary>
