@@ -412,7 +412,7 @@ namespace Nortavex.Business.EmailAccount
                 Filter = "Personal Information Exchange (*.p12, *.pfx, *.pkcs12)|*.p12;*.pfx;*.pkcs12",
                 Multiselect = false
             };
-            if (openFileDialog.ShowDialog() != DialogResult.OK)
+            if (openFileDialog.ShowDialog() != System.Windows.Forms.DialogResult.OK)
                 return;
             var password = InputBox("Password", "Password", string.Empty, string.Empty, null, true);
             // Cancelling or entering an empty password aborts the import.

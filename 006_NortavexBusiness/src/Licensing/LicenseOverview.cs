@@ -645,7 +645,7 @@ UNION ALL
                 Multiselect = false
             };
 
-            if (openFileDialog.ShowDialog() != DialogResult.OK) {
+            if (openFileDialog.ShowDialog() != System.Windows.Forms.DialogResult.OK) {
                 return;
             }
 

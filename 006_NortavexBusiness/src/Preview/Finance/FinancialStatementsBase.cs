@@ -143,7 +143,7 @@ AND FinancialStatement_Status <> {(int)FinancialStatementStatus.Closed}";
                 Title = GetCaptionByKey("ImportStatement")
             };
             // A cancelled dialog leaves the grid as it is and imports nothing.
-            if (openFileDialog1.ShowDialog() != DialogResult.OK)
+            if (openFileDialog1.ShowDialog() != System.Windows.Forms.DialogResult.OK)
             {
                 return;
             }

@@ -11,6 +11,14 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 	/// </summary>
 	public class BuilderModel
 	{
+		/// <summary>
+		/// A model outside any collection (a menu entry's builder): Id 0, as collections count from 1.
+		/// </summary>
+		public BuilderModel( IProcessingBuilder builder )
+			: this( builder, 0 )
+		{
+		}
+
 		public BuilderModel( IProcessingBuilder builder, long id )
 		{
 			this.Builder = builder;
