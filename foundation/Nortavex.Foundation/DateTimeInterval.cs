@@ -56,6 +56,15 @@ namespace Nortavex
             return Start <= d && End > d;
         }
 
+        /// <summary>
+        /// Whether <paramref name="other"/> lies wholly within this interval (both half-open, so
+        /// equal ends count as inside).
+        /// </summary>
+        public bool Contains(DateTimeInterval other)
+        {
+            return Start <= other.Start && other.End <= End;
+        }
+
         public bool IntersectionExists(DateTime l, DateTime r)
         {
             return r > Start && l < End;

@@ -3,6 +3,7 @@ using OblaTec.BW2Browser.BusinessObjects;
 using System;
 using System.Collections.Generic;
 using System.Linq;
+using Nortavex.Models.Portals.Base;
 using OblaTec.BW2Browser;
 using Nortavex.BW2Client.Extensions;
 
