@@ -6,7 +6,6 @@ namespace Nortavex.Business.Licensing
    using OblaTec.BW2Browser.BusinessObjects;
    using OblaTec.BW2Global;
    using OblaTec.BusinessSuite;
-   using Models = OblaTec.BusinessSuite.Models.Licensing;
 
    /// <summary>
    /// Prices license packages.

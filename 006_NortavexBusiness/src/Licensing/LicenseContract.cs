@@ -48,7 +48,7 @@ namespace Nortavex.Business.Licensing
       return overview.GetPackagePrice(packageId, quantity);
     }
 
-    [CallableAction(mode: CallableActionMode.None)]
+    [CallableAction(ActionMode: CallableActionMode.None)]
     public async Task SendLicenseRequest()
     {
       // Saves first so that the request is sent with the stored state of the contract.

@@ -5,6 +5,7 @@ using System.Data;
 using System.Linq;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.License;
+using static Nortavex.Business.Constants.MobileClient.Objects;
 
 namespace Nortavex.Business.Licensing
 {
