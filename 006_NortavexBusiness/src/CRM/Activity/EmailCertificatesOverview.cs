@@ -86,7 +86,7 @@ namespace Nortavex.Business.CRM.Activity
 
                 #endregion
 
-                Nortavex.ContainerFactory.GetItem<Business.IEmailCertificateService>().CreateCertificate(email, signerCert, certCollection, true);
+                Nortavex.ContainerFactory.GetItem<IEmailCertificateService>().CreateCertificate(email, signerCert, certCollection, true);
             }
             finally
             {
@@ -108,7 +108,7 @@ namespace Nortavex.Business.CRM.Activity
             // Nothing is deleted when no rows are selected.
             if (!ids.Any()) return;
 
-            var service = Nortavex.ContainerFactory.GetItem<Business.IEmailCertificateService>();
+            var service = Nortavex.ContainerFactory.GetItem<IEmailCertificateService>();
             foreach (var i in ids) service.DeleteCertificate(i);
         }
     }

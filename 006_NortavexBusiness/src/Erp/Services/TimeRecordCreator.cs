@@ -41,8 +41,8 @@ namespace Nortavex.Business.ERP.Services
                 // Creates the service through the source's business item when there is one,
                 // otherwise directly on the portal.
                 var item = source.BusinessItem is null
-                    ? portal.CreateItem(Service.Guid) 
-                    : source.BusinessItem.CreateItem(Service.Guid);
+                    ? portal.CreateItem(Constants.CustomerServices.Objects.Service.Guid) 
+                    : source.BusinessItem.CreateItem(Constants.CustomerServices.Objects.Service.Guid);
                 var employee = item.Properties["Service_Personnel_ID"];
                 var product = item.Properties["Service_Product_ID"];
                 var project = item.Properties["Service_Project_ID"];

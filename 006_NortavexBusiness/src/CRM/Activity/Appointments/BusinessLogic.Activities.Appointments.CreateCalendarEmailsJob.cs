@@ -1,4 +1,3 @@
-using BW2Client;
 using OblaTec.BW2Global;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.JobEngine;

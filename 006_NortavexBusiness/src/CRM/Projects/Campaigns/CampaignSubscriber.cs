@@ -9,7 +9,6 @@ using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Common;
-using Verification = OblaTec.BusinessSuite.Common.Verification;
 
 #endregion
 

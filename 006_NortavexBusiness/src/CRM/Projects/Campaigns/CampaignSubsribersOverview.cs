@@ -8,7 +8,6 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Common;
 using Nortavex.BW2Client.Extensions;
-using Verification = OblaTec.BusinessSuite.Common.Verification;
 using MethodInvoker = System.Windows.Forms.MethodInvoker;
 
 namespace Nortavex.Business.CRM.Projects.Campaigns
