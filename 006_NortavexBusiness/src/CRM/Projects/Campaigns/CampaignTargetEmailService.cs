@@ -72,7 +72,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
             email.SendEmail();
         }
 
-        Email CreateEmail(ItemUniqueId relatedItemUniqueId)
+        Activity.Email CreateEmail(ItemUniqueId relatedItemUniqueId)
         {
             var teamId = Constants.VNextIntegration.Registry.EmailCommunicationTeam.ValueId;
 
@@ -81,7 +81,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                 throw new InvalidOperationException("Team for sending portal emails is not configured in the registry");
             }
 
-            var email = (Email)portal.CreateItem(Constants.Activities.Objects.Email.Guid, false);
+            var email = (Activity.Email)portal.CreateItem(Constants.Activities.Objects.Email.Guid, false);
 
             email.Properties["Activity_AssignedTo_Team_ID"].Value = teamId;
             email.Properties["Activity_From"].Value = ContainerFactory.GetItem<IEmailAddressService>().GetItemEmailAddress(teamId);
