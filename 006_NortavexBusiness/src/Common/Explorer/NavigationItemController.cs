@@ -196,7 +196,7 @@ namespace Nortavex.Business.Common.Explorer
             if (item.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(viewBusinessObjectGuid))
             {
                 var groupInfo = item.Portal.ConfigurationInfo.BusinessObjectGroupInfos[viewBusinessObjectGuid];
-                guids.AddRange(groupInfo.Members.Select(info => info.GUID));
+                guids.AddRange(groupInfo.Members().Select(info => info.GUID));
             }
             else
             {

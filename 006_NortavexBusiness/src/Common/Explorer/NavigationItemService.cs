@@ -473,7 +473,7 @@ namespace Nortavex.Business.Common.Explorer
                     {
                         // The source folder is opened read-only, just to copy its parent and
                         // business object guid, so the new folder sits at the same level.
-                        var sourceItem = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInReadMode);
+                        var sourceItem = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenReadOnly);
                         try
                         {
                             var item = sourceItem.CreateItem(sourceItem.BusinessObject.ID);
