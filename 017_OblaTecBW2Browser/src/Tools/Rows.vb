@@ -37,7 +37,7 @@ Namespace Tools
             End Set
         End Property
 
-        Public Sub Add(ByVal Count As Integer)
+        Public Sub Add(Optional ByVal Count As Integer = 1)
             Dim i As Integer
 
             Dim oldrowcount As Integer = m_Table.m_T.BaseRowCount

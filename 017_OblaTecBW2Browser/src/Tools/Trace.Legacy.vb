@@ -21,7 +21,7 @@ Public Class Trace
     ''' <summary>Logs the specified error.</summary>
     ''' <param name="e">An error to log.</param>
     ''' <param name="Component">An object with additional information for the source of the error.</param>
-    Public Sub BW2Trace(ByVal e As Exception, ByVal Component As Object)
+    Public Sub BW2Trace(ByVal e As Exception, Optional ByVal Component As Object = Nothing)
         ' Event id 1 carries the main entry, and id 2 carries the innermost exception's message
         ' when the error wraps others.
         m_TraceSource.TraceEvent(TraceEventType.Error, 1, GetLegacyLogEntryString(e.Message, e.StackTrace, Component))
