@@ -70,7 +70,7 @@ Partial Public Class Cache
             Return CInt(s)
         End If
     End Function
-    Public Function TryGetItemInt32(ByVal id As Long, ByVal format As String, ByRef result As Integer) As Boolean
+    Public Function TryGetItemInt32(ByVal id As Long, ByVal format As String, <System.Runtime.InteropServices.Out> ByRef result As Integer) As Boolean
         If id = 0 Then Return False
         Dim s As String = GetItemText(id, format)
         If String.IsNullOrEmpty(s) Then
