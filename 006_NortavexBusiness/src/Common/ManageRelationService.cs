@@ -204,9 +204,9 @@ public class ManageRelationService : IManageRelationService
         var info = portal.ConfigurationInfo.BusinessObjectInfos[relationItemGuid];
         // The first tag must hold exactly three entries, split on ';' or ',': first column, second
         // column, table.
-        if (!info.Tags[0].IsEmpty())
+        if (!info.get_Tags(0).IsEmpty())
         {
-            var items = info.Tags[0].Replace(";", ",").Split(',');
+            var items = info.get_Tags(0).Replace(";", ",").Split(',');
             if (items.Length == 3)
             {
                 return (items[0], items[1], items[2]);

@@ -301,7 +301,7 @@ namespace Nortavex.Business.CRM.Activity
 		/// <param name="boi">The BusinessObjectInfo.</param>
 		public static void OnAddActionsMenu(SharedActions sharedactions, long ItemID, BusinessObjectInfo boi)
 		{
-			if (sharedactions.MenuItem.KeyExists(StringConstants.MenuKeys.RemoveFromCalendarAction))
+			if (sharedactions.MenuItem.get_KeyExists(StringConstants.MenuKeys.RemoveFromCalendarAction))
 			{
 				var menuItem = sharedactions.MenuItem[StringConstants.MenuKeys.RemoveFromCalendarAction];
 				string iCalUid = null;

@@ -529,7 +529,7 @@ namespace Nortavex.Business.CRM.Activity
 
             // Tab from To moves to Cc, or to Subject when Cc cannot take focus. Tab from Bcc goes
             // straight to Subject. In any other case the key keeps its default handling.
-            if (e.Name == "CheckHotKey" && e.StringArgument("Shortcut") == "Tab")
+            if (e.Name == "CheckHotKey" && e.get_StringArgument("Shortcut") == "Tab")
             {
                 var ccTagInputControl = ccInputController?.tagInputControl;
                 var focusControl = default(Control);

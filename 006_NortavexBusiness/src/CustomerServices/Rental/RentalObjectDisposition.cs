@@ -207,7 +207,7 @@ namespace Nortavex.Business.CustomerServices.Rental
         {
             string searchText = string.Empty;
             var menuItem = hostControl?.ToolBar?.MenuItem;
-            if (menuItem != null && menuItem.KeyExists(SearchTextControlName))
+            if (menuItem != null && menuItem.get_KeyExists(SearchTextControlName))
             {
                 // The search text is trimmed, so input of spaces alone counts as empty and adds no
                 // condition.

@@ -60,7 +60,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
 
             foreach (var item in excludedItems)
             {
-                editProperty.ListItems.Remove(editProperty.ListItems.GetItem(item));
+                editProperty.ListItems.Remove(editProperty.ListItems.get_GetItem(item));
             }
         }
 
