@@ -77,11 +77,11 @@ namespace Nortavex.Business.Finance.PostingPeriod
         {
             if (companySiteId != 0)
             {
-                return this.HasPermissionInner(permission, userPermissions, date, companyId, companySiteId);
+                return HasPermissionInner(permission, userPermissions, date, companyId, companySiteId);
             }
 
             return HasPermissionInner(permission, userPermissions, date, companyId, 0) 
-                || companySites[companyId].All(x => this.HasPermissionInner(permission, userPermissions, date, companyId, x));
+                || companySites[companyId].All(x => HasPermissionInner(permission, userPermissions, date, companyId, x));
         }
 
         /// <summary>
