@@ -54,6 +54,7 @@ using Nortavex.Business.Finance.StatusReport;
 using Nortavex.Business.ImportSolution.View;
 using Nortavex.Business.Job;
 using Nortavex.Business.Job.Monitor;
+using Nortavex.Business.Connectors.Google;
 using Nortavex.Business.License;
 using Nortavex.Business.Licensing;
 using Nortavex.Business.Map;
