@@ -11,6 +11,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
     using Extensions;
     using JetBrains.Annotations;
     using Microsoft.VisualBasic;
+    using Constants = Nortavex.Business.Constants;
     using Nortavex.BW2Client.Extensions;
     using Nortavex.Controls.Explorer;
     using Nortavex.Controls.Explorer.DesktopItemViews.FiltersKind;
