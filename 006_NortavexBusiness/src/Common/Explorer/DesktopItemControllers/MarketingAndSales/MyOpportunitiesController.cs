@@ -8,7 +8,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
     using System.Linq;
     using System.Threading.Tasks;
     using OblaTec.BW2Browser;
-    using Extensions;
+    using OblaTec.BW2Browser.BusinessObjects;
     using JetBrains.Annotations;
     using Microsoft.VisualBasic;
     using Constants = Nortavex.Business.Constants;
