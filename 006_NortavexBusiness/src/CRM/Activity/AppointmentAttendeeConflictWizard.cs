@@ -9,7 +9,6 @@ using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Infos;
 using Nortavex.Business;
 using Nortavex.Business.CRM;
-using Nortavex.Business.Constants.Personnel;
 
 namespace Nortavex.Business.CRM.Activity
 {

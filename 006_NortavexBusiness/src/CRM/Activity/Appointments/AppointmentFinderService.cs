@@ -10,8 +10,6 @@ using static OblaTec.BW2Global.BW2GlobalModule;
 using System.Diagnostics;
 using Nortavex.Diagnostics.Extensions;
 using static Nortavex.Business.Constants.Activities.Objects;
-using Nortavex.Business.Constants.ItemObjects;
-using AppointmentObject = Nortavex.Business.Constants.Activities.Objects.Appointment;
 
 namespace Nortavex.Business.CRM.Activity.Appointments {
 	#nullable enable
@@ -52,12 +50,12 @@ FROM terpActivities
 JOIN terpPersonnels ON Personnel_ID = Activity_AssignedTo_Personnel_ID
 JOIN twofCalendarActivities ON CalendarActivity_ID = Activity_ID
 WHERE Activity_ID = {calendarUid.AttendeeAppointmentId}
-AND Activity_BOID = {AppointmentObject.Id}";
+AND Activity_BOID = {Constants.Activities.Objects.Appointment.Id}";
 
             var attendees = portal.GetTableNoCacheUpdate(query).GetTableRows().Select(r =>
                 new AppointmentAttendee(
                     new ItemUniqueId(r.AsInt64("ItemRelation_ID"), r.AsInt64("ItemRelation_BOID")),
-                    new ItemUniqueId(calendarUid.MasterAppointmentId, AppointmentObject.Id),
+                    new ItemUniqueId(calendarUid.MasterAppointmentId, Constants.Activities.Objects.Appointment.Id),
                     new ItemUniqueId(r.AsInt64("Item_ID"), r.AsInt64("Item_BOID")),
                     r.AsString("CalendarActivity_InvitationEmail"),
                     r.AsInt64("CalendarActivity_InvitationStatus_Dimension_ID")
@@ -166,7 +164,7 @@ FROM terpActivities
 JOIN twofCalendarActivities ON CalendarActivity_ID = Activity_ID
 WHERE CalendarActivity_CalendarUID = {CDBStr(calMailAppointmentUid)}
 AND Activity_AssignedTo_Personnel_ID = {employeeId}
-AND Activity_BOID = {AppointmentObject.Id}
+AND Activity_BOID = {Constants.Activities.Objects.Appointment.Id}
 AND Activity_RecycleBin = 0";
             var table = portal.GetTableNoCacheUpdate(query);
             if (table.RowCount == 0) {
@@ -181,8 +179,8 @@ AND Activity_RecycleBin = 0";
             var masterId = table.GetValueAsInt64(0, "Activity_Master_Activity_ID");
 
             return new AppointmentAttendee(
-                new ItemUniqueId(id, AppointmentObject.Id),
-                new ItemUniqueId(masterId != 0 ? masterId : id, AppointmentObject.Id),
+                new ItemUniqueId(id, Constants.Activities.Objects.Appointment.Id),
+                new ItemUniqueId(masterId != 0 ? masterId : id, Constants.Activities.Objects.Appointment.Id),
                 new ItemUniqueId(employeeId, portal.GetItemBOID(employeeId)),
                 table.GetValueAsString(0, "CalendarActivity_InvitationEmail"),
                 table.GetValueAsInt64(0, "CalendarActivity_InvitationStatus_Dimension_ID"));

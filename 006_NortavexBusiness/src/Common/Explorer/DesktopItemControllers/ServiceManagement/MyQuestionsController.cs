@@ -5,7 +5,6 @@ using System.Threading.Tasks;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Business.Constants.CRM;
 using static Nortavex.Business.Constants.CustomerServices;
 using Nortavex.Controls.Explorer;
 using Nortavex.Controls.Explorer.DesktopItemViews;
