@@ -197,12 +197,12 @@ namespace Nortavex.Business.CRM.Activity
             base.OnLayoutComplete();
 
             var recipients = LoadRecipients();
-            toInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.To, recipients));
-            ccInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.CC, recipients));
-            bccInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.BCC, recipients));
+            toInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailTo, recipients));
+            ccInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailCc, recipients));
+            bccInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailBcc, recipients));
             
-            toInboxInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.To, recipients));
-            ccInboxInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.CC, recipients));
+            toInboxInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailTo, recipients));
+            ccInboxInputController?.SetEmailRecipients(RecipientsToTagData(RecipientType.EmailCc, recipients));
             
             UpdateSmimeIcons();
             // An import hint is offered only for an incoming email whose sender has no active
@@ -529,7 +529,7 @@ namespace Nortavex.Business.CRM.Activity
 
             // Tab from To moves to Cc, or to Subject when Cc cannot take focus. Tab from Bcc goes
             // straight to Subject. In any other case the key keeps its default handling.
-            if (e.Name == "CheckHotKey" && e.StringArgument("Shortcut") == "Tab")
+            if (e.Name == "CheckHotKey" && e.get_StringArgument("Shortcut") == "Tab")
             {
                 var ccTagInputControl = ccInputController?.tagInputControl;
                 var focusControl = default(Control);
@@ -574,9 +574,9 @@ namespace Nortavex.Business.CRM.Activity
         {
             base.OnBeforeSave(ref Cancel);
 
-            AddRecipients(RecipientType.To, toInputController?.tagInputControl);
-            AddRecipients(RecipientType.CC, ccInputController?.tagInputControl);
-            AddRecipients(RecipientType.BCC, bccInputController?.tagInputControl);
+            AddRecipients(RecipientType.EmailTo, toInputController?.tagInputControl);
+            AddRecipients(RecipientType.EmailCc, ccInputController?.tagInputControl);
+            AddRecipients(RecipientType.EmailBcc, bccInputController?.tagInputControl);
 
             // These checks mirror what OnPropertyChanged enforces when encryption is switched on.
             // They make the save fail if confidential or private was turned off afterwards, or if
@@ -799,7 +799,7 @@ namespace Nortavex.Business.CRM.Activity
 
                         if (Properties["Activity_AssignedTo_Team_ID"].IsEmpty)
                         {
-                            Properties["Activity_Private_Dimension_ID"].Value = Dimensions.SecurityPrivate.Id;
+                            Properties["Activity_Private_Dimension_ID"].Value = Constants.Common.Dimensions.SecurityPrivate.Id;
                         }
                     }
 
@@ -813,7 +813,7 @@ namespace Nortavex.Business.CRM.Activity
                     {
                         if (Properties["Activity_AssignedTo_Team_ID"].IsEmpty)
                         {
-                            Properties["Activity_Private_Dimension_ID"].Value = Dimensions.SecurityPrivate.Id;
+                            Properties["Activity_Private_Dimension_ID"].Value = Constants.Common.Dimensions.SecurityPrivate.Id;
                         }
                     }
                     else
@@ -821,7 +821,7 @@ namespace Nortavex.Business.CRM.Activity
                         // Turning confidential off returns privacy to the account's security
                         // setting. Without an account it stays private.
                         Properties["Activity_Private_Dimension_ID"].Value = CurrentEmailAccountInfo?.SecurityId
-                            ?? Dimensions.SecurityPrivate.Id;
+                            ?? Constants.Common.Dimensions.SecurityPrivate.Id;
                     }
 
                     SetSendAsConfidentialCheckBox();

@@ -473,7 +473,7 @@ namespace Nortavex.Business.Common.Explorer
                     {
                         // The source folder is opened read-only, just to copy its parent and
                         // business object guid, so the new folder sits at the same level.
-                        var sourceItem = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInReadMode);
+                        var sourceItem = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenReadOnly);
                         try
                         {
                             var item = sourceItem.CreateItem(sourceItem.BusinessObject.ID);
@@ -518,7 +518,7 @@ namespace Nortavex.Business.Common.Explorer
                     {
                         // Delete mode is needed for DeleteWithQuestion; the user may still cancel
                         // in the dialog.
-                        var sourceItem = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInDeleteMode);
+                        var sourceItem = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite);
                         try
                         {
                             sourceItem.DeleteWithQuestion();
@@ -544,7 +544,7 @@ namespace Nortavex.Business.Common.Explorer
                         HasSeparator = true,
                         Action = async i =>
                         {
-                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInDeleteMode) as Identifier;
+                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite) as Identifier;
                             try
                             {
                                 item.ImportLibraryItem();
@@ -567,7 +567,7 @@ namespace Nortavex.Business.Common.Explorer
                         HasSeparator = true,
                         Action = async i =>
                         {
-                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInDeleteMode) as Identifier;
+                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite) as Identifier;
                             try
                             {
                                 item.RepairFolderImport();
@@ -590,7 +590,7 @@ namespace Nortavex.Business.Common.Explorer
                         HasSeparator = true,
                         Action = async i =>
                         {
-                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInDeleteMode) as Identifier;
+                            var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite) as Identifier;
                             try
                             {
                                 item.CreateExpandedHierarchy();
@@ -628,7 +628,7 @@ namespace Nortavex.Business.Common.Explorer
                                     Image = explorerController.Item.Portal.Images.GetImage("false", new Size(16, 16)),
                                     Action = async i =>
                                     {
-                                        var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInWriteMode);
+                                        var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite);
                                         try
                                         {
                                             item.Properties["Dimension_Active"].Value = false;
@@ -647,7 +647,7 @@ namespace Nortavex.Business.Common.Explorer
                                     Image = explorerController.Item.Portal.Images.GetImage("true", new Size(16, 16)),
                                     Action = async i =>
                                     {
-                                        var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenInWriteMode);
+                                        var item = explorerController.Item.OpenItem(folder.Id, folder.BusinessObjectId, BusinessItem.OpenStyle.OpenForWrite);
                                         try
                                         {
                                             item.Properties["Dimension_Active"].Value = true;

@@ -1,5 +1,6 @@
 using System;
 using System.Data;
+using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Controls;
@@ -11,7 +12,7 @@ using System.Diagnostics;
 using Nortavex.Business.Finance.FixedAssets;
 using Nortavex.Workflows;
 using System.Linq;
-using Constants=OblaTec.BusinessSuite.Constants;
+using Constants = Nortavex.Business.Constants;
 using Control=OblaTec.BW2Browser.Forms.Control;
 using System.Threading.Tasks;
 using System.Threading;
@@ -83,7 +84,7 @@ WHERE FinancialDocument_ID = {openingDocumentId}")
                 new BackgroundProcessSettings
                 {
                     Title = nameof(CreateDepreciationTransactions),
-                    KeepOpenOptions = BackgroundProcessKeepOpenOptions.OnError | BackgroundProcessKeepOpenOptions.OnException,
+                    KeepOpenOptions = BackgroundProcessKeepOpenOptions.KeepOpenCompletedFailed,
                     IsAutoDispose = true,
                     IsAllowCancel = true
                 },

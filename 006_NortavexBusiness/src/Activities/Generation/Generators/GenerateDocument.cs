@@ -16,6 +16,7 @@ using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.CRM.Documents;
 using OblaTec.BusinessSuite;
 
+using DocumentTemplate = Nortavex.Business.Activities.Generation.Templates.DocumentTemplate;
 namespace Nortavex.Business.Activities.Generation.Generators
 {
 	public class GenerateDocument
@@ -159,7 +160,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
 				// replacement key.
 				for (var i = 0; i <= documentData.Table.Columns.Count - 1; i++)
 				{
-					document.Add(documentData.Table.Columns[i].Name, documentData.Table.GetValue(0, i));
+					document.Add(documentData.Table.Columns.get_Column(i).Name, documentData.Table.GetValue(0, i));
 				}
 			}
 

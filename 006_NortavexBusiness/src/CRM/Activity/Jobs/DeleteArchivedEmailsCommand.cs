@@ -68,20 +68,20 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             {
                 ErrorText = ex.Message;
                 trace.TraceEvent(TraceEventType.Error, 1000, $"Deleting archived emails failed due to an unexpected error: {ex}");
-                UpdateJob("Failed", icon: JobNotificationIcon.ID.Error);
+                UpdateJob("Failed", JobNotificationIconID: JobNotificationIcon.ID.Error);
                 RescheduleFromNow = TimeSpan.FromSeconds(RescheduleInTwoHoursInSeconds);
             }
         }
 
         private string GetServerArchivePath()
         {
-            string serverArchivePath = Activities.Registry.ServerArchivePath.Value?.Trim();
+            string serverArchivePath = Constants.Activities.Registry.ServerArchivePath.Value?.Trim();
 
             if(serverArchivePath.IsEmpty()) 
             {
                 ErrorText = $"Server archive directory {serverArchivePath} does not exist. Archiving operation has been cancelled.";
                 trace.TraceEvent(TraceEventType.Error, 1000, ErrorText);
-                UpdateJob("Archive directory does not exist", icon: JobNotificationIcon.ID.Error);
+                UpdateJob("Archive directory does not exist", JobNotificationIconID: JobNotificationIcon.ID.Error);
 
                 return null;
             }

@@ -1,5 +1,6 @@
 using System.Collections.Generic;
 using System.Linq;
+using Nortavex.Utils;
 
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Controls;
@@ -59,7 +60,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
 
             foreach (var item in excludedItems)
             {
-                editProperty.ListItems.Remove(editProperty.ListItems.GetItem(item));
+                editProperty.ListItems.Remove(editProperty.ListItems.get_GetItem(item));
             }
         }
 

@@ -7,7 +7,6 @@ using System.Linq;
 using System.Linq.Expressions;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
-using Csla;
 using Constants = Nortavex.Business.Common.Constants;
 using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using Nortavex.Previews.Previewer;
@@ -30,7 +29,7 @@ namespace Nortavex.Business.Preview.Activity.Email
         protected override string ActivitiesPreviewTemplateCode => "EmailDetails";
 
         protected override Nortavex.Common.Constants.Info ObjectInfo =>
-            Nortavex.Common.Constants.Activities.Objects.Email;
+            Nortavex.Business.Constants.Activities.Objects.Email;
 
         /// <summary>
         /// Appended to the base select list, so each entry starts with a comma; the alias "a" must
