@@ -39,12 +39,12 @@ namespace Nortavex.Connectivity.Calendar.Importer
 				successfulHolidayImportMessage.SetInt32("created", result.ImportedItems);
 				successfulHolidayImportMessage.SetInt32("total", result.ItemsInFile);
 				this.MsgBox(LocalizableMessageTranslator.Translate(successfulHolidayImportMessage),
-					"Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK);
+					"Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly);
 			}
 			catch (Exception ex)
 			{
 				TraceSourceExtensions.Error1(Trace, ex, "Failed to import holidays into work calendar.");
-				this.MsgBox("ImportHolidaysError", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK);
+				this.MsgBox("ImportHolidaysError", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly);
 			}
 		}
 	}
