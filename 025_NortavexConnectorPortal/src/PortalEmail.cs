@@ -2,7 +2,6 @@ using System.Collections.Generic;
 using Nortavex.Business.CRM.Activity;
 using OblaTec.BusinessSuite.Activities;
 using Nortavex.Connector.Portal.Enums;
-using Nortavex.Connector.Portal.Session;
 using static Nortavex.Business.Constants.Activities;
 
 namespace Nortavex.Connector.Portal

@@ -4,13 +4,10 @@ using System.Collections.Generic;
 using System.Diagnostics;
 using System.Linq;
 using System.Text;
-using Nortavex.Business.Mail;
-using Nortavex.Business.Tools;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using static Nortavex.Business.Constants.Activities.Objects;
 using static Nortavex.Business.Constants.Common;
-using ActivitySource = OblaTec.BusinessSuite.Activities.Export.ActivitySource;
 
 namespace Nortavex.Connector.Portal
 {
