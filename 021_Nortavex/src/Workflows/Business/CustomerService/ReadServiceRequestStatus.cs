@@ -4,7 +4,6 @@ using System.Activities;
 using System.ComponentModel;
 using System.Activities.Presentation.PropertyEditing;
 
-using Nortavex.Shared.Classes;
 using OblaTec.BW2Browser;
 using OblaTec.BusinessSuite.Cases;
 

@@ -6,7 +6,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.Workflows.Controls;
-using Nortavex.Shared.Classes;
 using OblaTec.BusinessSuite.Cases;
 using OblaTec.BW2Browser.Database;
 
@@ -55,7 +54,7 @@ namespace Nortavex.Workflows.Business.CustomerService
 
             if (autoClose)
             {
-                serviceRequest = (CaseBase)Portal.CurrentInstance.OpenItem(CaseId.Get(context), OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenStyleForEdit);
+                serviceRequest = (CaseBase)Portal.CurrentInstance.OpenItem(CaseId.Get(context), OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite);
             }
             try
             {
