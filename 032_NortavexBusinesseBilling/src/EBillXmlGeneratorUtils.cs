@@ -60,7 +60,7 @@ namespace Nortavex.Business.eBilling
         public static byte[] GetInvoiceReport(long invoiceId)
         {
             byte[] rs = null;
-            OblaTec.BW2Browser.BusinessObjects.BusinessItem biInvoice = (OblaTec.BW2Browser.BusinessObjects.BusinessItem)OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(invoiceId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenNew);
+            OblaTec.BW2Browser.BusinessObjects.BusinessItem biInvoice = (OblaTec.BW2Browser.BusinessObjects.BusinessItem)OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(invoiceId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
             try
             {
                 string reportId = OblaTec.BW2Browser.Portal.CurrentInstance.GetItemGUIDbyID(((OblaTec.BusinessSuite.Sales.Documents.Invoice)biInvoice).GetDefaultReportID());
@@ -76,7 +76,7 @@ namespace Nortavex.Business.eBilling
                         string reportFileName = Path.Combine(temporaryFolder, "Invoice_" + invoiceId + ".pdf");
                         try
                         {
-                            reportEngine.SaveReportAs(reportFileName, ReportEngine.ReportSaveType.Report);
+                            reportEngine.SaveReportAs(reportFileName, ReportEngine.ReportSaveType.PDF);
                             rs = File.ReadAllBytes(reportFileName);
                         }
                         finally
