@@ -1,4 +1,4 @@
-using Nortavex.Business.Constants.Products.Objects;
+using static Nortavex.Business.Constants.Products.Objects;
 using System;
 using System.Collections;
 using System.Linq;

@@ -3,7 +3,7 @@ using System.Xml.Linq;
 using OblaTec.BusinessSuite;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Portal;
+using Portal = OblaTec.BW2Browser.Portal;
 using OblaTec.BW2Browser.Scripting;
 using Nortavex.BusinessExtensions.Business;
 using OblaTec.BW2Browser.Infos;

@@ -3,7 +3,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using Nortavex.Connectivity.DataImport.Gateways;
-using Nortavex.Business.Constants.Accounts.Objects;
+using static Nortavex.Business.Constants.Accounts.Objects;
 
 namespace Nortavex.Connectivity.DataImport
 {

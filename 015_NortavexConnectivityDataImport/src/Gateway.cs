@@ -231,7 +231,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Create never looks up existing items, so it needs neither a resolver nor key
             // columns.
-            if (ImportOption == ImportOption.Create)
+            if (ImportOption == ImportOption.CreateAlways)
             {
                 return;
             }
@@ -239,7 +239,7 @@ namespace Nortavex.Connectivity.DataImport
             if (m_ItemResolver == null)
             {
                 throw new InvalidOperationException($"Import option [{ImportOption}] requires a valid item resolver in" +
-                                                    $" order to find existing items. Use option [{ImportOption.Create}] if the rules for identifying" +
+                                                    $" order to find existing items. Use option [{ImportOption.CreateAlways}] if the rules for identifying" +
                                                     " existing items are not defined.");
             }
 
@@ -260,7 +260,7 @@ namespace Nortavex.Connectivity.DataImport
 
             // Update only opens existing items and never creates them, so fields required for
             // creation need not be present.
-            if (ImportOption == ImportOption.Update)
+            if (ImportOption == ImportOption.OverrideOnlyExistingData)
             {
                 return;
             }
@@ -360,7 +360,7 @@ namespace Nortavex.Connectivity.DataImport
 
             // The resolver is initialized only after the field checks pass, so lookups start with
             // a verified key column set.
-            if (ImportOption != ImportOption.Create)
+            if (ImportOption != ImportOption.CreateAlways)
             {
                 m_ItemResolver.Initialize();
             }
@@ -618,7 +618,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             long itemID = 0;
 
-            if (ImportOption != ImportOption.Create)
+            if (ImportOption != ImportOption.CreateAlways)
             {
                 ItemUniqueId existingItemID = FindExistingItemID(items);
                 if (existingItemID != null)
@@ -654,11 +654,11 @@ namespace Nortavex.Connectivity.DataImport
         {
             if (id == 0)
             {
-                if (ImportOption != ImportOption.Update)
+                if (ImportOption != ImportOption.OverrideOnlyExistingData)
                 {
                     bItem = m_Portal.CreateItem(m_BOGUID, false);
 
-                    if (ImportOption != ImportOption.Create)
+                    if (ImportOption != ImportOption.CreateAlways)
                     {
                         string[] itemKeys = GetItemKeys(items);
                         // Registers the keys with ID 0 so a later row with the same keys is caught
@@ -668,9 +668,9 @@ namespace Nortavex.Connectivity.DataImport
                     return true;
                 }
             }
-            else if ((ImportOption == ImportOption.CreateOrSkip) || (ImportOption == ImportOption.Update))
+            else if ((ImportOption == ImportOption.OverrideExistingData) || (ImportOption == ImportOption.OverrideOnlyExistingData))
             {
-                bItem = m_Portal.OpenItem(id, BusinessItem.OpenStyle.DoNotLock, null);
+                bItem = m_Portal.OpenItem(id, BusinessItem.OpenStyle.OpenForWrite, null);
                 return false;
             }
 
@@ -691,7 +691,7 @@ namespace Nortavex.Connectivity.DataImport
             {
                 switch (prop.DataType)
                 {
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.Boolean:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean:
                         // Integers are tried first, so "0" is false and any other number is true;
                         // "true"/"false" follow, and an empty value is false.
                         if (int.TryParse(value, out int parseResult))
@@ -712,7 +712,7 @@ namespace Nortavex.Connectivity.DataImport
                                 $"Unable to assign value [{value}] to property [{prop.Name}]. The value cannot be converted to type boolean.");
                         }
                     break;
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.DateTime:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tDate:
                         // An empty value or "0" leaves the date unchanged; an integer is taken as
                         // a tick count.
                         if (value != "" && value != "0")                            
@@ -751,13 +751,13 @@ namespace Nortavex.Connectivity.DataImport
                             }
                         }
                     break;
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.ObjectRelation:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tID:
                         if (value != "")
                         {
                             ResolveValueByID(bItem, prop, value);
                         }
                     break;
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.Double:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal:
                         // Parsed as decimal with the current culture; a blank value is stored as
                         // 0.0.
                         if (value.Trim() != "")
@@ -777,7 +777,7 @@ namespace Nortavex.Connectivity.DataImport
                             bItem.Properties[prop.Name].Value=0.0;
                         }
                     break;
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.Integer:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tInteger:
                         // A blank value is stored as 0; the parse uses the current culture and
                         // must fit in 64 bits.
                         if (value.Trim() != "")
@@ -797,7 +797,7 @@ namespace Nortavex.Connectivity.DataImport
                             bItem.Properties[prop.Name].ManagedValue=0L;
                         }
                     break;
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.Guid:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tGUID:
                         if (value != "" && value != "0")
                         {
                             try
@@ -814,8 +814,7 @@ namespace Nortavex.Connectivity.DataImport
                             }
                         }
                     break;
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.String:
-                    case BusinessProperty.BusinessPropertyDataTypeEnum.Text:
+                    case BusinessProperty.BusinessPropertyDataTypeEnum.tString:
                         bItem.Properties[prop.Name].ManagedValue = value;
                     break;
                     default:

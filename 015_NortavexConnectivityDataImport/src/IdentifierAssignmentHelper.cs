@@ -3,8 +3,8 @@ using System.Collections.Generic;
 using System.Linq;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Portal;
-using Nortavex.Business.Constants;
+using Portal = OblaTec.BW2Browser.Portal;
+using static Nortavex.Business.Constants;
 
 namespace Nortavex.Connectivity.DataImport
 {
@@ -48,7 +48,7 @@ namespace Nortavex.Connectivity.DataImport
             {
                 var result = new Dictionary<String, Int64>();
 
-                String query = @"SELECT Dimension_ID, Dimension_Code FROM terpDimensions WHERE " + OblaTec.BusinessSuite.BusinessSuiteBase.GetIdentifierSqlWhere(Nortavex.Business.Constants.Common.Objects.Tag.Guid, guid: ownerBusinessObjectGuid);
+                String query = @"SELECT Dimension_ID, Dimension_Code FROM terpDimensions WHERE " + OblaTec.BusinessSuite.BusinessSuiteBase.GetIdentifierSqlWhere(Nortavex.Business.Constants.Common.Objects.Tag.Guid, boGuid: ownerBusinessObjectGuid);
                 query = query.Replace("[{IDFIELD}]", "Dimension_ID");
                 var queryTable = Portal.CurrentInstance.GetTableNoCacheUpdate(query);
 

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using OblaTec.BusinessSuite.SharedClasses;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Portal;
+using Portal = OblaTec.BW2Browser.Portal;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.ObjectModel;
 

@@ -1,5 +1,5 @@
 using System;
-using OblaTec.BW2Browser.Portal;
+using Portal = OblaTec.BW2Browser.Portal;
 using Nortavex.BusinessExtensions.Business;
 using Nortavex.Shared;
 

@@ -4,7 +4,7 @@ using System.Xml.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
-using OblaTec.BW2Browser.Portal;
+using Portal = OblaTec.BW2Browser.Portal;
 using Nortavex.BusinessExtensions.Business;
 
 namespace Nortavex.Connectivity.DataImport

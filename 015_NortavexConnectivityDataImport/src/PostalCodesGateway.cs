@@ -1,7 +1,7 @@
 using System;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Portal;
+using Portal = OblaTec.BW2Browser.Portal;
 using Nortavex.BusinessExtensions.Business;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Tools;

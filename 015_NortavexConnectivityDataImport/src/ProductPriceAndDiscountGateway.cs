@@ -7,7 +7,7 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Portal;
+using Portal = OblaTec.BW2Browser.Portal;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BusinessExtensions.Business;
 using Nortavex.BW2Client.Extensions;

@@ -6,7 +6,7 @@ using OblaTec.BW2Browser.Database;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Connectivity.DataImport;
 using KBSoft.ProgressReporting;
-using Nortavex.Business.Constants.Products.Objects;
+using static Nortavex.Business.Constants.Products.Objects;
 
 namespace Nortavex.Connectivity.DataImport.Gateways
 {
