@@ -6,7 +6,6 @@ using System.Windows.Forms;
 using System.Xml.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.Base;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;

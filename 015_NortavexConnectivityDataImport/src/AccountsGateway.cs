@@ -5,6 +5,7 @@ using System.Text;
 using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
+using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;

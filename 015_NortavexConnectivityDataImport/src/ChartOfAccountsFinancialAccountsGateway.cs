@@ -6,7 +6,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Utilities;
 using OblaTec.BW2Browser.Tools;
 
 namespace Nortavex.Connectivity.DataImport

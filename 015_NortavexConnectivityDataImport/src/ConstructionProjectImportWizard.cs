@@ -8,7 +8,6 @@ using BW2Browser = OblaTec.BW2Browser;
 using BB = OblaTec.BusinessSuite;
 using Nortavex.Business;
 using static Nortavex.Business.Constants;
-using Nortavex.Shared;
 using static Nortavex.Business.Constants.Common.Relations;
 using static Nortavex.Business.Constants.Common.Objects;
 using static Nortavex.Business.Constants.Projects.Objects;

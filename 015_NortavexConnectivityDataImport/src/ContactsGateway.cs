@@ -4,7 +4,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.Utilities;
 using Nortavex;
 using Nortavex.Business.CRM.Accounts;
 using Nortavex.Connectivity.DataImport;

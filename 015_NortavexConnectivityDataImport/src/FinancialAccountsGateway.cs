@@ -5,7 +5,7 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using System;
 using System.Collections;
-using Nortavex.Business.Constants.Accounting.Objects;
+using static Nortavex.Business.Constants.Finance.Objects;
 
 namespace Nortavex.Connectivity.DataImport
 {

@@ -27,7 +27,7 @@ namespace Nortavex.Connectivity.DataImport
         /// Links an item to an existing identifier, skipping the link when a saved item already has
         /// it.
         /// </summary>
-        public void CreateLink(ItemUniqueId itemUniqueId, Int64 identifierId, DBScript dbs)
+        public void CreateLink(Nortavex.ObjectModel.ItemUniqueId itemUniqueId, Int64 identifierId, DBScript dbs)
         {
             if(identifierId == 0)
             {
@@ -55,7 +55,7 @@ AND ItemAdditionalRelation_Related_Item_ID = {1}", itemUniqueId.Id, identifierId
             }
         }
 
-        public void CreateLinksAndIdentifiers(ItemUniqueId itemUniqueId, IEnumerable<IdentifierInfo> identifiers, DBScript dbs)
+        public void CreateLinksAndIdentifiers(Nortavex.ObjectModel.ItemUniqueId itemUniqueId, IEnumerable<IdentifierInfo> identifiers, DBScript dbs)
         {
             foreach(var identifier in identifiers)
             {

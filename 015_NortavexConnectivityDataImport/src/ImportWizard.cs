@@ -11,7 +11,6 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.ImportExport;
 
-using Nortavex.Shared;
 using Nortavex.Connectivity.DataImport.Configuration;
 
 namespace Nortavex.Connectivity.DataImport

@@ -10,7 +10,6 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Forms;
 using Nortavex.ObjectModel;
-using OblaTec.BW2Browser.Query;
 using Nortavex.Connectivity.DataImport.Configuration;
 
 namespace Nortavex.Connectivity.DataImport
