@@ -12,11 +12,9 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop
     using OblaTec.BW2Browser.Tools;
     using Diagnostics;
     using Diagnostics.Extensions;
-    using global::Resources;
     using Nortavex.Business;
     using Connection;
     using Mapping;
-    using Resources;
     using Settings;
     using Nortavex.Connectivity.EShop.PhpepperShop;
 
@@ -203,7 +201,7 @@ Portal.GetItemIDbyGUID("a73a2d87-61ff-4886-a785-3a0fbb248ebd"), connectorId));
                     b = (OblaTec.BusinessSuite.BusinessSuiteBase)m_Portal.OpenItem(
                         Convert.ToInt64(tbConnectorsUsers.GetValue(i, "ExternalConnectorUser_ID")),
                         Convert.ToInt64(tbConnectorsUsers.GetValue(i, "ExternalConnectorUser_BOID")),
-                        OblaTec.BusinessSuite.BusinessSuiteBase.OpenStyle.ReadOnly
+                        OblaTec.BusinessSuite.BusinessSuiteBase.OpenStyle.OpenReadOnly
                         );
 
                     if (Convert.ToBoolean(b.Properties["ExternalConnectorUser_CustomBit01"].Value))

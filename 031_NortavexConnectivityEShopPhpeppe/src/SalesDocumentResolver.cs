@@ -9,7 +9,6 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop
     using OblaTec.BW2Browser.Tools;
     using OblaTec.BW2Global;
     using OblaTec.BusinessSuite;
-    using Resources;
 
     #endregion
 
@@ -66,7 +65,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop
             var result = (long)0;
             if (table.RowCount > 0)
             {
-                var deletedStatusId = SalesPurchaseBase.DocumentEditStatus.ID.Deleted;
+                var deletedStatusId = OblaTec.BusinessSuite.SalesPurchaseBase.DocumentEditStatus.ID.Deleted;
                 for (int index = 0; index < table.RowCount; index++)
                 {
                     // Index 0 is the id and 1 the status, following the SELECT order. Reordering

@@ -5,7 +5,6 @@ using System.Linq;
 using OblaTec.BW2Browser;
 using Nortavex.Connectivity.EShop.PhpepperShop;
 using Nortavex.Connectivity.EShop.PhpepperShop.ExportWriters;
-using Nortavex.FileAndDirectory;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.Documents
 {

@@ -47,7 +47,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.ExportWriters
             {
                 portalDocument = Portal.OpenItem(
                     document.DocumentId,
-                    BusinessItem.OpenStyle.AsReadOnly) as DocumentBase;
+                    BusinessItem.OpenStyle.OpenReadOnly) as DocumentBase;
 
                 // The path is built before the copy is fetched, so the returned name always
                 // follows DisplayFilename.

@@ -6,7 +6,6 @@ using OblaTec.BW2Browser;
 using Nortavex.Connectivity.EShop.PhpepperShop.Connection;
 using Nortavex.Connectivity.EShop.PhpepperShop.Documents;
 using Nortavex.Diagnostics.Extensions;
-using Nortavex.FileAndDirectory;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.ExportWriters
 {

@@ -2,7 +2,6 @@ using System.Diagnostics.CodeAnalysis;
 using OblaTec.BW2Browser;
 using Nortavex.Connectivity.EShop.PhpepperShop.Connection;
 using Nortavex.Diagnostics.Extensions;
-using Nortavex.FileAndDirectory;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.ExportWriters
 {

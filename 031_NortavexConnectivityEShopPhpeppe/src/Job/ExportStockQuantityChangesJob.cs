@@ -1,7 +1,6 @@
 using System.Diagnostics;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Connectivity.EShop.PhpepperShop.Services;
 using Nortavex.Diagnostics.Extensions;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.Job
@@ -25,7 +24,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Job
             catch (BW2CancelledException)
             {
                 Portal.Trace.Log("Running stock quantity update job has been cancelled", this);
-                this.Status = OblaTec.BW2Browser.JobEngine.JobCommandBase.ResultCode.Postponed;
+                this.Status = OblaTec.BW2Browser.JobEngine.JobCommandBase.ResultCode.Interrupted;
             }
             catch (System.Exception ex)
             {
@@ -49,17 +48,17 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Job
             // job.
             try
             {
-                export.OnProgressChanged += new System.EventHandler<OblaTec.BusinessSuite.ProgressEventArgs>(StockExport_OnProgressChanged);
+                export.OnProgressChanged += new System.EventHandler<Nortavex.ProgressEventArgs>(StockExport_OnProgressChanged);
 
                 export.ExportStockQuantities();
             }
             finally
             {
-                export.OnProgressChanged -= new System.EventHandler<OblaTec.BusinessSuite.ProgressEventArgs>(StockExport_OnProgressChanged);
+                export.OnProgressChanged -= new System.EventHandler<Nortavex.ProgressEventArgs>(StockExport_OnProgressChanged);
             }
         }
 
-        private void StockExport_OnProgressChanged(object sender, OblaTec.BusinessSuite.ProgressEventArgs e)
+        private void StockExport_OnProgressChanged(object sender, Nortavex.ProgressEventArgs e)
         {
             // Throwing from the progress callback is how a stopping service interrupts the running
             // export.

@@ -6,7 +6,6 @@ using System.Linq;
 using System.Threading;
 using OblaTec.BW2Browser;
 using OblaTec.BusinessSuite.Warehouse;
-using OblaTec.Common;
 using Nortavex.BW2Client;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
