@@ -38,7 +38,7 @@ namespace Nortavex
         {
         }
 
-        private ProgressEventArgs(int current, int upperBound, double percent, LocalizableMessage message)
+        public ProgressEventArgs(int current, int upperBound, double percent, LocalizableMessage message)
         {
             this.Current = current;
             this.UpperBound = upperBound;
