@@ -7,11 +7,11 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Forms;
-using OblaTec.BW2Browser.ImageCache;
+using static OblaTec.BW2Browser.ImageCache;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.ObjectModel;
-using OblaTec.BW2Browser.Ribbon;
-using Nortavex.Business.Constants;
+//DROP OblaTec.BW2Browser.ObjectModel
+//DROP OblaTec.BW2Browser.Ribbon
+//DROP Nortavex.Business.Constants
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
 using Nortavex.Controls.Explorer;
@@ -210,7 +210,7 @@ namespace Nortavex.Previews
 
             // Lazy, so the error icon is only fetched the first time a refresh fails.
             this.errorImage = new Lazy<Image>(() => this.dataProvider.Portal.Images.GetImage(@"ServerLog_Type_3", new Size(16, 16),
-                                                                                              MatchingRule.ExactMatch));
+                                                                                              MatchingRule.Exact));
 
             this.previewControl = new PreviewControl();
             // Uses the first host control as the parent of the panels. Throws if the host has no
@@ -263,8 +263,8 @@ namespace Nortavex.Previews
 
                                   foreach (var previewerItem in this.previewers)
                                   {
-                                      var image = previewerItem.Key.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewerItem.Key.Preview.ImageName, new Size(16, 16), MatchingRule.ExactMatch);
-                                      var largeImage = previewerItem.Key.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewerItem.Key.Preview.ImageName, new Size(32, 32), MatchingRule.ExactMatch);
+                                      var image = previewerItem.Key.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewerItem.Key.Preview.ImageName, new Size(16, 16), MatchingRule.Exact);
+                                      var largeImage = previewerItem.Key.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewerItem.Key.Preview.ImageName, new Size(32, 32), MatchingRule.Exact);
 
                                       var barCheckItem = ribbon.AddBarCheckItem(this.panelsGroup,
                                                                                 this.previewControl.GetPreviewCaption(previewerItem.Value),
@@ -339,7 +339,7 @@ namespace Nortavex.Previews
                 // The panel id is the caption key, or the preview Name when there is no key. This
                 // id is what the saved dock layout is matched against.
                 var id = string.IsNullOrEmpty(previewer.Preview.CaptionKey) ? previewer.Preview.Name : previewer.Preview.CaptionKey;
-                var image = previewer.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewer.Preview.ImageName, new Size(16, 16), MatchingRule.ExactMatch);
+                var image = previewer.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewer.Preview.ImageName, new Size(16, 16), MatchingRule.Exact);
                 // Stored so that PreviewRefresh can show the normal icon again after an error.
                 this.images[previewer] = image;
                 var itemId = this.previewControl

@@ -501,7 +501,7 @@ namespace Nortavex.Controls
         /// The first entry is loaded as the document. Each later entry is appended after a new
         /// paragraph, in array order. Null or empty input gives null.
         /// </summary>
-        public static string MergeHtmlContent(string[] content, Dictionary<string, byte[]> pictures)
+        public static string MergeHtmlContent(string[] content, Dictionary<string, byte[]> pictures = null)
         {
             string result = null;
 

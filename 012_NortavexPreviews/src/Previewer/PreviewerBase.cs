@@ -13,7 +13,7 @@ using System.Data;
 using System.Collections;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Utils;
-using OblaTec.BW2Browser.Infos;
+//DROP2 OblaTec.BW2Browser.Infos
 
 namespace Nortavex.Previews.Previewer
 {
@@ -241,7 +241,7 @@ namespace Nortavex.Previews.Previewer
 
             // The main item is opened only to create the new item under it, and the finally closes
             // it even if CreateItem or a property setter throws.
-            BusinessItem mainItem = DataProvider.Portal.OpenItem(mainItemId, BusinessItem.OpenStyle.SpaceReserve);
+            BusinessItem mainItem = DataProvider.Portal.OpenItem(mainItemId, BusinessItem.OpenStyle.Normal);
 
             try
             {

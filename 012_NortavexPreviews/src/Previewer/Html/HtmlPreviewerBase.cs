@@ -1,7 +1,7 @@
 using OblaTec.BW2Browser.Tools;
-using Nortavex.HtmlRazorEngine.Extensions;
+//DROP Nortavex.HtmlRazorEngine.Extensions
 using Nortavex.Diagnostics.Extensions;
-using Nortavex.Shared.Extensions;
+//DROP Nortavex.Shared.Extensions
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -11,6 +11,7 @@ using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using Nortavex.Utils;
 using Nortavex.Controls;
+using FormattedTextConverter = Nortavex.Controls.FormattedTextConverter;
 using Nortavex.Controls.TextEditor.Services;
 using Nortavex.Previews.Models;
 using System.Text;
@@ -450,7 +451,7 @@ namespace Nortavex.Previews.Previewer.Html
                         OblaTec.BW2Browser.BusinessObjects.BusinessItem businessItem = null;
                         try
                         {
-                            businessItem = DataProvider.Portal.OpenItem(path, BusinessItem.OpenStyle.Open) as AttachmentItem;
+                            businessItem = (BusinessItem)(DataProvider.Portal.OpenItem(path, BusinessItem.OpenStyle.Normal) as AttachmentItem);
 
                             if (businessItem != null)
                             {

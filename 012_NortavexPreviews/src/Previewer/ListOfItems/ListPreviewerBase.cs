@@ -4,10 +4,11 @@ using System.Data;
 using System.Drawing;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
-using Nortavex.Business.Tables;
+//DROP Nortavex.Business.Tables
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
 using Nortavex.Controls.ListOfItems;
+using DisplayFormatInfo = Nortavex.Controls.ListOfItems.DisplayFormatInfo;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Previews.Models;
 using Nortavex.Utils;
@@ -183,7 +184,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems
                             
                             if (FormattedTextConverter.IsRtf(rowText))
                             {
-                                rowText = FormattedTextConverter.ConvertRtfToPlainText(rowText, keepTheTrailingLinebreak: false);
+                                rowText = FormattedTextConverter.ConvertRtfToPlainText(rowText);
                                 dataTable.Rows[i][viewColumnInfo.FieldName] = rowText;
                             }
                         }
@@ -206,22 +207,22 @@ namespace Nortavex.Previews.Previewer.ListOfItems
         {
             if (columnInfo == null)
             {
-                return DisplayTypeEnum.Default;
+                return DisplayTypeEnum.None;
             }
 
             // The "picturename" and "image" cache formats show as images, and this takes
             // precedence over the hyperlink setting.
             if (!columnInfo.CacheFormatInfo.IsEmpty() && pictureDisplayTypes.Contains(columnInfo.CacheFormatInfo))
             {
-                return DisplayTypeEnum.Image;
+                return DisplayTypeEnum.Picture;
             }
 
             if (columnInfo.IsHyperLink)
             {
-                return DisplayTypeEnum.Hyperlink;
+                return DisplayTypeEnum.HyperLink;
             }
 
-            return DisplayTypeEnum.Default;
+            return DisplayTypeEnum.None;
         }
     }
 }

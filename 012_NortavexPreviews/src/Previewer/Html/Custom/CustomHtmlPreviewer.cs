@@ -2,6 +2,7 @@ using System;
 using System.Threading.Tasks;
 using Nortavex.Controls;
 using Nortavex.Diagnostics;
+using Nortavex.Previews.Models;
 
 namespace Nortavex.Previews.Previewer.Html.Custom
 {

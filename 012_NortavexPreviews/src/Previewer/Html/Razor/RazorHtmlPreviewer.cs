@@ -6,13 +6,13 @@ using System.IO;
 using System.Text;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.ImageCache;
+using static OblaTec.BW2Browser.ImageCache;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
 using Nortavex.Diagnostics;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.HtmlRazorEngine;
-using Nortavex.Portal;
+//DROP Nortavex.Portal
 using Nortavex.Previews.Models;
 using System.Collections.Generic;
 using System.Linq;

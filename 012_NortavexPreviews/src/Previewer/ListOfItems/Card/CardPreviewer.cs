@@ -3,11 +3,11 @@ using System.Collections.Generic;
 using System.Data;
 using System.Drawing;
 using System.Windows.Forms;
-using OblaTec.BW2Browser.ImageCache;
+using static OblaTec.BW2Browser.ImageCache;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.BW2Client.Helpers;
+//DROP Nortavex.BW2Client.Helpers
 using Nortavex.Controls.ListOfItems.Card;
-using Nortavex.Portal;
+//DROP Nortavex.Portal
 using Nortavex.Previews.Models;
 using Nortavex.Utils;
 
@@ -36,7 +36,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Card
             if (!Preview.ImageName.IsEmpty())
             {
                 // Every card caption shows the same preview image at 16x16, whatever the row.
-                View.InitCardCaptionImage(dataRow => DataProvider.Portal.Images.GetImage(Preview.ImageName, new Size(16, 16), MatchingRule.Inside));
+                View.InitCardCaptionImage(dataRow => DataProvider.Portal.Images.GetImage(Preview.ImageName, new Size(16, 16), MatchingRule.Resize));
             } 
 
             if (!ViewType.ViewModeName.IsEmpty())

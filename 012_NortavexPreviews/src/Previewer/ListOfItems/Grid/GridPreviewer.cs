@@ -1,5 +1,5 @@
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BusinessObjects.SharedActions;
+using static OblaTec.BW2Browser.BusinessObjects.SharedActions;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.TimeZoneConversion;
@@ -11,7 +11,7 @@ using Nortavex.Controls.ListOfItems.Grid;
 using Nortavex.Controls.MenuActions;
 using Nortavex.HtmlRazorEngine;
 using Nortavex.Previews.Models;
-using Nortavex.Previews.Properties;
+//DROP Nortavex.Previews.Properties
 using Nortavex.Utils;
 using System;
 using System.Collections;
@@ -27,7 +27,7 @@ using System.Threading.Tasks;
 using BusinessItem = OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 using Nortavex.ObjectModel;
-using Nortavex.Previews.HtmlTemplates;
+//DROP Nortavex.Previews.HtmlTemplates
 using Nortavex.Controls.SelectionItem;
 
 #pragma warning disable 4014
@@ -1351,8 +1351,8 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
                 var action = new MenuActionsButtonInfo
                 {
                     URI = $@"{group.URI}\CreateItem{info.ID}",
-                    Image = DataProvider.Portal.Images.GetImage(info.PictureKey, new Size(16, 16), ImageCache.MatchingRule.Max),
-                    LargeImage = DataProvider.Portal.Images.GetImage(info.PictureKey, new Size(32, 32), ImageCache.MatchingRule.Max),
+                    Image = DataProvider.Portal.Images.GetImage(info.PictureKey, new Size(16, 16), ImageCache.MatchingRule.BestMatch),
+                    LargeImage = DataProvider.Portal.Images.GetImage(info.PictureKey, new Size(32, 32), ImageCache.MatchingRule.BestMatch),
                     Text = info.CurrentCaption,
                     Action = async (i, s) =>
                     {
@@ -1394,8 +1394,8 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
             var action = new MenuActionsButtonInfo
             {
                 URI = group.URI + @"\DeleteItems",
-                Image = DataProvider.Portal.Images.GetImage("Delete", new Size(16, 16), ImageCache.MatchingRule.Max),
-                LargeImage = DataProvider.Portal.Images.GetImage("Delete", new Size(32, 32), ImageCache.MatchingRule.Max),
+                Image = DataProvider.Portal.Images.GetImage("Delete", new Size(16, 16), ImageCache.MatchingRule.BestMatch),
+                LargeImage = DataProvider.Portal.Images.GetImage("Delete", new Size(32, 32), ImageCache.MatchingRule.BestMatch),
                 Text = DataProvider.Portal.Translation.GetTranslationText("Delete"),
                 Action = async (i, s) =>
                 {
