@@ -9,9 +9,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Forms;
 using static OblaTec.BW2Browser.ImageCache;
 using OblaTec.BW2Browser.Infos;
-//DROP OblaTec.BW2Browser.ObjectModel
-//DROP OblaTec.BW2Browser.Ribbon
-//DROP Nortavex.Business.Constants
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
 using Nortavex.Controls.Explorer;
@@ -65,7 +62,7 @@ namespace Nortavex.Previews
         /// Read once, when the manager is built. Zero or less turns read tracking off, and the
         /// value is used as a delay in seconds.
         /// </summary>
-        private readonly int readInterval = Common.Registry.MarkItemAsReadAfterSeconds.Value;
+        private readonly int readInterval = Business.Constants.Common.Registry.MarkItemAsReadAfterSeconds.Value;
 
         private bool isTrackReads;
 
@@ -432,7 +429,7 @@ namespace Nortavex.Previews
             {
                 var image = this.images[previewer];
                 // Runs synchronously so the loading icon is shown before the refresh begins.
-                this.previewControl?.SafeInvoke(c => c.SetPreviewView(id, image), synchronously: true);
+                this.previewControl?.SafeInvoke(c => c.SetPreviewView(id, image), isAsync: false);
 
                 await previewer?.Refresh(isUpdated);
 
@@ -442,7 +439,7 @@ namespace Nortavex.Previews
             {
                 // A failed refresh marks only its own panel with the error icon and a log entry.
                 // The other panels and the read tracking carry on.
-                this.previewControl?.SafeInvoke(c => c.SetPreviewView(id, this.errorImage.Value, false), synchronously: true);
+                this.previewControl?.SafeInvoke(c => c.SetPreviewView(id, this.errorImage.Value, false), isAsync: false);
 
                 var ctx = new LogContextInfo
                           {Code = previewer?.Preview?.Name, SourceType = previewer.GetType().FullName, EventName = "PreviewRefresh", Message = $"{nameof(isUpdated)}:{isUpdated}"};
@@ -464,7 +461,7 @@ namespace Nortavex.Previews
                 !this.dataProvider.Portal.ConfigurationInfo.BusinessObjectInfos[selectedItem.Boid].TrackReads)
                 return;
 
-            if (this.dataProvider.Portal.get_IsItemRead(selectedItem.Id))
+            if (this.dataProvider.Portal[selectedItem.Id])
                 return;
 
             // The item must stay selected for readInterval seconds, for example 5 seconds, before
@@ -476,10 +473,10 @@ namespace Nortavex.Previews
                 return;
 
             // record is in read status
-            if (this.dataProvider.SelectedItem.Id != selectedItem.Id || this.dataProvider.Portal.get_IsItemRead(selectedItem.Id))
+            if (this.dataProvider.SelectedItem.Id != selectedItem.Id || this.dataProvider.Portal[selectedItem.Id])
                 return;
 
-            this.dataProvider.Portal.set_IsItemRead(selectedItem.Id, true);
+            this.dataProvider.Portal[selectedItem.Id] = true;
 
             await this.dataProvider.OnAfterReadAction(selectedItem);
         }

@@ -13,7 +13,6 @@ using System.Data;
 using System.Collections;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.Utils;
-//DROP2 OblaTec.BW2Browser.Infos
 
 namespace Nortavex.Previews.Previewer
 {

@@ -206,7 +206,7 @@ namespace Nortavex.Controls.Preview
 			controls.Clear();
 		}
 
-		public void SetPreviewView(Guid panelId, Image image, bool isEnabled)
+		public void SetPreviewView(Guid panelId, Image image, bool isEnabled = true)
 		{
 			DockPanel panel = dockManager.Panels[panelId];
 

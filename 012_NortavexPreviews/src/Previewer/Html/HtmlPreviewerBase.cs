@@ -1,7 +1,5 @@
 using OblaTec.BW2Browser.Tools;
-//DROP Nortavex.HtmlRazorEngine.Extensions
 using Nortavex.Diagnostics.Extensions;
-//DROP Nortavex.Shared.Extensions
 using System;
 using System.Collections.Generic;
 using System.Data;

@@ -4,7 +4,6 @@ using System.Data;
 using System.Drawing;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
-//DROP Nortavex.Business.Tables
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
 using Nortavex.Controls.ListOfItems;

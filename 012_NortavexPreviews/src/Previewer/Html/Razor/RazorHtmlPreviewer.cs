@@ -12,7 +12,6 @@ using Nortavex.Controls;
 using Nortavex.Diagnostics;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.HtmlRazorEngine;
-//DROP Nortavex.Portal
 using Nortavex.Previews.Models;
 using System.Collections.Generic;
 using System.Linq;

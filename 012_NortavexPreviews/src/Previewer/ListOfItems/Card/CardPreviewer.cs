@@ -5,9 +5,7 @@ using System.Drawing;
 using System.Windows.Forms;
 using static OblaTec.BW2Browser.ImageCache;
 using Nortavex.BW2Client.Extensions;
-//DROP Nortavex.BW2Client.Helpers
 using Nortavex.Controls.ListOfItems.Card;
-//DROP Nortavex.Portal
 using Nortavex.Previews.Models;
 using Nortavex.Utils;
 

@@ -11,7 +11,6 @@ using Nortavex.Controls.ListOfItems.Grid;
 using Nortavex.Controls.MenuActions;
 using Nortavex.HtmlRazorEngine;
 using Nortavex.Previews.Models;
-//DROP Nortavex.Previews.Properties
 using Nortavex.Utils;
 using System;
 using System.Collections;
@@ -27,7 +26,6 @@ using System.Threading.Tasks;
 using BusinessItem = OblaTec.BW2Browser.BusinessObjects.BusinessItem;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 using Nortavex.ObjectModel;
-//DROP Nortavex.Previews.HtmlTemplates
 using Nortavex.Controls.SelectionItem;
 
 #pragma warning disable 4014
