@@ -7,11 +7,8 @@ using System.Threading.Tasks;
 using System.Windows.Forms;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Forms;
-using OblaTec.BW2Browser.ImageCache;
+using static OblaTec.BW2Browser.ImageCache;
 using OblaTec.BW2Browser.Infos;
-using OblaTec.BW2Browser.ObjectModel;
-using OblaTec.BW2Browser.Ribbon;
-using Nortavex.Business.Constants;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls;
 using Nortavex.Controls.Explorer;
@@ -65,7 +62,7 @@ namespace Nortavex.Previews
         /// Read once, when the manager is built. Zero or less turns read tracking off, and the
         /// value is used as a delay in seconds.
         /// </summary>
-        private readonly int readInterval = Common.Registry.MarkItemAsReadAfterSeconds.Value;
+        private readonly int readInterval = Business.Constants.Common.Registry.MarkItemAsReadAfterSeconds.Value;
 
         private bool isTrackReads;
 
@@ -210,7 +207,7 @@ namespace Nortavex.Previews
 
             // Lazy, so the error icon is only fetched the first time a refresh fails.
             this.errorImage = new Lazy<Image>(() => this.dataProvider.Portal.Images.GetImage(@"ServerLog_Type_3", new Size(16, 16),
-                                                                                              MatchingRule.ExactMatch));
+                                                                                              MatchingRule.Exact));
 
             this.previewControl = new PreviewControl();
             // Uses the first host control as the parent of the panels. Throws if the host has no
@@ -263,8 +260,8 @@ namespace Nortavex.Previews
 
                                   foreach (var previewerItem in this.previewers)
                                   {
-                                      var image = previewerItem.Key.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewerItem.Key.Preview.ImageName, new Size(16, 16), MatchingRule.ExactMatch);
-                                      var largeImage = previewerItem.Key.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewerItem.Key.Preview.ImageName, new Size(32, 32), MatchingRule.ExactMatch);
+                                      var image = previewerItem.Key.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewerItem.Key.Preview.ImageName, new Size(16, 16), MatchingRule.Exact);
+                                      var largeImage = previewerItem.Key.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewerItem.Key.Preview.ImageName, new Size(32, 32), MatchingRule.Exact);
 
                                       var barCheckItem = ribbon.AddBarCheckItem(this.panelsGroup,
                                                                                 this.previewControl.GetPreviewCaption(previewerItem.Value),
@@ -339,7 +336,7 @@ namespace Nortavex.Previews
                 // The panel id is the caption key, or the preview Name when there is no key. This
                 // id is what the saved dock layout is matched against.
                 var id = string.IsNullOrEmpty(previewer.Preview.CaptionKey) ? previewer.Preview.Name : previewer.Preview.CaptionKey;
-                var image = previewer.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewer.Preview.ImageName, new Size(16, 16), MatchingRule.ExactMatch);
+                var image = previewer.Preview.ImageName.IsEmpty() ? null : this.dataProvider.Portal.Images.GetImage(previewer.Preview.ImageName, new Size(16, 16), MatchingRule.Exact);
                 // Stored so that PreviewRefresh can show the normal icon again after an error.
                 this.images[previewer] = image;
                 var itemId = this.previewControl
@@ -432,7 +429,7 @@ namespace Nortavex.Previews
             {
                 var image = this.images[previewer];
                 // Runs synchronously so the loading icon is shown before the refresh begins.
-                this.previewControl?.SafeInvoke(c => c.SetPreviewView(id, image), synchronously: true);
+                this.previewControl?.SafeInvoke(c => c.SetPreviewView(id, image), isAsync: false);
 
                 await previewer?.Refresh(isUpdated);
 
@@ -442,7 +439,7 @@ namespace Nortavex.Previews
             {
                 // A failed refresh marks only its own panel with the error icon and a log entry.
                 // The other panels and the read tracking carry on.
-                this.previewControl?.SafeInvoke(c => c.SetPreviewView(id, this.errorImage.Value, false), synchronously: true);
+                this.previewControl?.SafeInvoke(c => c.SetPreviewView(id, this.errorImage.Value, false), isAsync: false);
 
                 var ctx = new LogContextInfo
                           {Code = previewer?.Preview?.Name, SourceType = previewer.GetType().FullName, EventName = "PreviewRefresh", Message = $"{nameof(isUpdated)}:{isUpdated}"};
@@ -464,7 +461,7 @@ namespace Nortavex.Previews
                 !this.dataProvider.Portal.ConfigurationInfo.BusinessObjectInfos[selectedItem.Boid].TrackReads)
                 return;
 
-            if (this.dataProvider.Portal.get_IsItemRead(selectedItem.Id))
+            if (this.dataProvider.Portal[selectedItem.Id])
                 return;
 
             // The item must stay selected for readInterval seconds, for example 5 seconds, before
@@ -476,10 +473,10 @@ namespace Nortavex.Previews
                 return;
 
             // record is in read status
-            if (this.dataProvider.SelectedItem.Id != selectedItem.Id || this.dataProvider.Portal.get_IsItemRead(selectedItem.Id))
+            if (this.dataProvider.SelectedItem.Id != selectedItem.Id || this.dataProvider.Portal[selectedItem.Id])
                 return;
 
-            this.dataProvider.Portal.set_IsItemRead(selectedItem.Id, true);
+            this.dataProvider.Portal[selectedItem.Id] = true;
 
             await this.dataProvider.OnAfterReadAction(selectedItem);
         }
