@@ -32,7 +32,7 @@ using Nortavex.Controls.SelectionItem;
 
 namespace Nortavex.Previews.Previewer.ListOfItems.Grid
 {
-    internal class GridPreviewer : RowsPreviewerBase<ViewGridInfo, IGridView>, IGridPreviewer
+    internal class GridPreviewer : RowsPreviewerBase<ViewGridInfo, IGridView>, IGridPreviewer, IGridServerSideController, IListViewMenuActionsController
     {
         #region Private Constants
 
@@ -221,7 +221,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
             if (!StringExtensions.IsEmpty(ViewType.MenuActions.ItemTypeGuid))
             {
                 var objectInfos = DataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(ViewType.MenuActions.ItemTypeGuid)
-                    ? DataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos[ViewType.MenuActions.ItemTypeGuid].Members
+                    ? DataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos[ViewType.MenuActions.ItemTypeGuid].Members()
                     : new[] { DataProvider.Portal.ConfigurationInfo.BusinessObjectInfos[ViewType.MenuActions.ItemTypeGuid] };
                 // Only types the user may create appear under "New". When none remain, the group
                 // is omitted.
@@ -399,17 +399,17 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
                 var propertyName = row.Row.Table.Columns[columnIndex].ColumnName;
 
                 // The conversion rule for the column decides whether the value is shifted to
-                // server time. StaticCSharp always shifts it.
+                // server time. Always always shifts it.
                 var conversion = Portal.CurrentInstance.TimeZoneConversion.IsRequiredForProperty(propertyName);
-                if (conversion == PropertyConversion.StaticCSharp)
+                if (conversion == PropertyConversion.Always)
                 {
                     return "{ ts '" + Portal.CurrentInstance.TimeZoneConversion.ToServerTime(propertyName, date).ToString("yyyy-MM-dd HH:mm:ss") + "' } ";
                 }
 
-                // StaticSql shifts the value only when the property's context validator requires
+                // ContextDependent shifts the value only when the property's context validator requires
                 // it for this row.
-                if (conversion == PropertyConversion.StaticSql &&
-                    Portal.CurrentInstance.TimeZoneConversion.GetContextValidator(propertyName).IsRequired(new TableAccessor(row)))
+                if (conversion == PropertyConversion.ContextDependent &&
+                    Portal.CurrentInstance.TimeZoneConversion.GetContextValidator(propertyName).IsRequired(new TableAccessor(row), 0))
                 {
                     return "{ ts '" + Portal.CurrentInstance.TimeZoneConversion.ToServerTime(propertyName, date).ToString("yyyy-MM-dd HH:mm:ss") + "' } ";
                 }
@@ -520,7 +520,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
 
             // Returns null when no layout is stored. If reading the setting throws, an empty
             // string is passed to the deserializer.
-            return XMLHelper.Deserialize<MenuActionsCustomizationLayout>(xml);
+            return XmlSerializationExtensions.Deserialize<MenuActionsCustomizationLayout>(xml);
         }
 
         /// <summary>
@@ -533,7 +533,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
             var key = GetMenuActionsLayoutKey();
 
             // Written immediately, so the layout persists without a later save.
-            settings.SetValue(key, XMLHelper.Serialize(layout, false));
+            settings.SetValue(key, XmlSerializationExtensions.Serialize(layout, false));
             settings.Write();
         }
 
@@ -707,7 +707,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
             var oldIds = Array.Empty<long>();
             var newIds = interactive.SelectItems(info.BusinessObjectGuid, oldIds, info.RestrictionSQL);
 
-            return businessItemTextService.GetItemsText(newIds, ItemCacheFormat.NoFormat)
+            return businessItemTextService.GetItemsText(newIds, ItemCacheFormat.Medium)
                .Select(i => new SelectableItemInfo
                {
                    Id = i.Key,
@@ -974,11 +974,11 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
                     },
                 };
 
-            var newIds = DataProvider.Portal.Cache.GetCachedIDs(boGuid);
+            var newIds = DataProvider.Portal.Cache.GetCachedIDs(DataProvider.Portal.GetItemIDbyGUID(boGuid));
             // Picture keys are looked up separately and matched by id. Items with no picture key
             // get null.
-            var pictureKeys = businessItemTextService.GetItemsText(newIds, ItemCacheFormat.PictureKeyAndStateText);
-            var items = businessItemTextService.GetItemsText(newIds, ItemCacheFormat.NoFormat)
+            var pictureKeys = businessItemTextService.GetItemsText(newIds, ItemCacheFormat.PictureKey);
+            var items = businessItemTextService.GetItemsText(newIds, ItemCacheFormat.Medium)
                .Select(i => new SelectableItemInfo
                {
                    Id = i.Key,
@@ -1249,9 +1249,9 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
                     }
                 }
 
-                // Items open as Opened unless the business object's action defines its own open
+                // Items open as Normal unless the business object's action defines its own open
                 // style.
-                var openStyle = BusinessItem.OpenStyle.Opened;
+                var openStyle = BusinessItem.OpenStyle.Normal;
                 var boInfo = DataProvider.Portal.ConfigurationInfo.BusinessObjectInfos[itemId.Boid];
 
                 if (boInfo.ActionInfos.KeyExists(actionKey))
@@ -1365,7 +1365,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
                         // The parent item is opened on a worker thread. New items are created
                         // under the current selected item, and the parent is closed in finally
                         // after Show.
-                        var newItem = await Task.Run(() => DataProvider.Portal.OpenItem(DataProvider.SelectedItem.Id, BusinessItem.OpenStyle.New, null));
+                        var newItem = await Task.Run(() => DataProvider.Portal.OpenItem(DataProvider.SelectedItem.Id, BusinessItem.OpenStyle.Normal, null));
                         try
                         {
                             newItem.CreateItem(info.GUID, false).Show();
