@@ -338,6 +338,8 @@ namespace Nortavex.Business
                 public const string Activity_DateEnd = "Activity_DateEnd";
                 public const string Activity_AssignedTo_Personnel_ID = "Activity_AssignedTo_Personnel_ID";
                 public const string Activity_AssignedTo_Team_ID = "Activity_AssignedTo_Team_ID";
+                public const string Activity_From = "Activity_From";
+                public const string Activity_Project_ID = "Activity_Project_ID";
             }
 
             /// <summary>
@@ -927,6 +929,13 @@ namespace Nortavex.Business
             }
             public static class Dimensions
             {
+                // Property names of a sales document (not dimensions): the values its e-mails read.
+                public const string SalesDocumentSubject = "SalesDocument_Subject";
+                public const string SalesDocumentRemarks = "SalesDocument_Remarks";
+                public const string SalesDocumentNumber = "SalesDocument_Number";
+                public const string SalesDocumentDateDue = "SalesDocument_DateDue";
+                public const string SalesDocumentAmountTotal = "SalesDocument_AmountTotal";
+                public const string SalesDocumentTargetDeliveryDate = "SalesDocument_TargetDeliveryDate";
                 public static readonly Nortavex.Business.Constants.Info EditStatusInProcess = new Nortavex.Business.Constants.Info("a1d3e17e-4dcf-4549-afd3-340ffd2aaed4");
                 public static readonly Nortavex.Business.Constants.Info EditStatusDeleted = new Nortavex.Business.Constants.Info("3f7ad2d2-8d4e-4cd6-9d1c-99c27f3166e6");
                 public static readonly Nortavex.Business.Constants.Info EditStatusChecking = new Nortavex.Business.Constants.Info("9ea207ae-321e-4aa7-a5f1-94a6f484209d");

@@ -40,6 +40,16 @@ namespace Nortavex.Business.Common.ItemEmails
         }
 
         /// <summary>
+        /// Saves signed PDFs when digital signing of documents is on in the registry, plain PDFs
+        /// otherwise.
+        /// </summary>
+        public DocumentEmailAttachmentCreator(Portal portal, IDocumentService documentService, IBusinessItemTextService businessItemTextService)
+            : this(portal, documentService, businessItemTextService,
+                Constants.DocumentManagement.Registry.EnableDigitalSignatureForDocuments.Value ? ReportSaveType.SignedPDF : ReportSaveType.PDF)
+        {
+        }
+
+        /// <summary>
         /// Get the id of the report combined with the given item.
         /// </summary>
         /// <param name="item">The item for which to get the report.</param>

@@ -29,7 +29,7 @@ namespace Nortavex.Business.Sales.ItemEmails
         /// Signed PDFs are produced only when digital signing is enabled in the registry; otherwise
         /// plain PDF.
         /// </summary>
-        public SalesDocumentEmailAttachmentCreator(Portal portal, IDocumentService documentService, IBusinessItemTextService businessItemTextService) : base(portal, documentService, businessItemTextService, Constants.DocumentManagement.Registry.EnableDigitalSignatureForDocuments.Value ? ReportEngine.ReportSaveType.SignedPdf : ReportEngine.ReportSaveType.CreatePDF)
+        public SalesDocumentEmailAttachmentCreator(Portal portal, IDocumentService documentService, IBusinessItemTextService businessItemTextService) : base(portal, documentService, businessItemTextService, Constants.DocumentManagement.Registry.EnableDigitalSignatureForDocuments.Value ? ReportEngine.ReportSaveType.SignedPDF : ReportEngine.ReportSaveType.PDF)
         {
             // Fixed once per creator instance, so all attachments created by one instance share a
             // version; e.g. 14:30:05 on a day gives "yyyy.MM.dd.52205".

@@ -98,13 +98,13 @@ namespace Nortavex.Business.Sales.ItemEmails
             var senderTeam = await new EmailSenderTeam(portal).GetSenderTeamEmail(item);
             // The team sender replaces the default sender only when both a team id and its address
             // are found.
-            if (senderTeam.TeamId != 0 && senderTeam.Email != null)
+            if (senderTeam.teamId != 0 && senderTeam.from != null)
             {
-                email.Properties[Constants.CRM.Dimensions.ActivityAssignedToTeamId].Value = senderTeam.TeamId;
-                email.Properties[Constants.CRM.Dimensions.ActivityFrom].Value = senderTeam.Email;
+                email.Properties[Constants.Activities.Fields.Activity_AssignedTo_Team_ID].Value = senderTeam.teamId;
+                email.Properties[Constants.Activities.Fields.Activity_From].Value = senderTeam.from;
             }
 
-            email.Properties[Constants.CRM.Dimensions.ActivityProjectId].Value = item.ProjectId;
+            email.Properties[Constants.Activities.Fields.Activity_Project_ID].Value = item.ProjectId;
             return email;
         }
 

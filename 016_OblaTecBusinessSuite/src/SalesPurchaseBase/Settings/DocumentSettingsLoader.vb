@@ -10,6 +10,9 @@ Namespace Global.Nortavex.Business.SalesPurchase
         Public Property ReportId As Long
         Public Property PaymentPartReportId As Long
         Public Property DeliveryTypeId As Long
+        ''' The e-mail account documents are sent from (0 = none): for sales documents the registry's
+        ''' account for sales document delivery; no setting holds one for purchase documents.
+        Public Property DeliveryEmailAccountId As Long
     End Class
 
     ''' <summary>
@@ -46,6 +49,9 @@ Namespace Global.Nortavex.Business.SalesPurchase
                     keys.Add(p)
                 Next
                 Dim settings As New DocumentSettings()
+                If Not Constants.Purchase.Groups.Documents.IsMember(documentBoid) Then
+                    settings.DeliveryEmailAccountId = Constants.Sales.Registry.EmailAccountForSalesDocumentDelivery.ValueId
+                End If
                 If keys.Count = 0 Then Return settings
                 Dim rs = dbs.Execute()
                 For Each p As String In keys
