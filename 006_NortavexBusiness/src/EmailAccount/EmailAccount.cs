@@ -466,7 +466,7 @@ namespace Nortavex.Business.EmailAccount
                     BusinessItem.CloseItemIfOpen(item);
                 }
                 ContainerFactory.GetItem<IEmailCertificateService>()
-                    .CreateCertificateToDbScript(dbs, email, cert.Certificate, cert.TrustedChainCertificates);
+                    .CreateCertificateToDbScript(dbs, email, cert.Certificate, cert.TrustedChainCertificates, true);
                 dbs.Execute();
             }
         }

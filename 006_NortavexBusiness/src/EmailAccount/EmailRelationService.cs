@@ -68,7 +68,7 @@ namespace Nortavex.Business.EmailAccount
             // come ordered by Active, so inactive (0) rows precede active ones.
             for (int num = 0; num <= t.RowCount - 1; num++)
             {
-                long valueAsInt = t.GetValueAsInt64(num);
+                long valueAsInt = t.GetValueAsInt64(num, 0);
                 long valueAsInt2 = t.GetValueAsInt64(num, 1);
                 var businessObjectInfo = bi.Portal.ConfigurationInfo.BusinessObjectInfos[valueAsInt2];
                 if (businessObjectInfo[bi.Properties["Activity_Account_ID"].BrowseGUID])
@@ -207,7 +207,7 @@ WHERE
                 long valueAsInt = t.GetValueAsInt64(0, 1);
                 if (valueAsInt == 0L)
                 {
-                    valueAsInt = t.GetValueAsInt64();
+                    valueAsInt = t.GetValueAsInt64(0, 0);
                 }
 
                 long valueAsInt2 = t.GetValueAsInt64(0, 2);

@@ -600,6 +600,15 @@ ORDER BY [EmailRule_OrderBy]";
         }
 
         /// <summary>
+        /// Browse of 017 whose dialog result (a ByRef that C# cannot leave out) is not needed.
+        /// </summary>
+        private long Browse(string objectGuid, long inValue, string filter, string validationRuleTable)
+        {
+            var buttonResult = OblaTec.BW2Browser.Forms.MessageBoxButton.OK;
+            return Browse(objectGuid, inValue, filter, validationRuleTable, ref buttonResult);
+        }
+
+        /// <summary>
         /// Only the dimension values that are currently active for the given business object are
         /// offered as choices.
         /// </summary>

@@ -102,7 +102,7 @@ namespace Nortavex.Business.EmailRules
                 new EmailRuleAction
                 {
                     Name = "Assign the employee",
-                    GetValuesFunc = currentValues => GetItemAsValues(currentValues, Constants.Organization.Objects.Personnel.Guid, "(Personnel_Active = 1)"),
+                    GetValuesFunc = currentValues => GetItemAsValues(currentValues, Constants.Organization.Objects.Employee.Guid, "(Personnel_Active = 1)"),
                     GetDisplayTextFunc = GetDisplayText,
                     ConvertToValuesFunc = ConvertToValues,
                     ConvertToStringFunc = ConvertToString
@@ -135,7 +135,7 @@ namespace Nortavex.Business.EmailRules
                 new EmailRuleAction
                 {
                     Name = "Assign the my identifiers",
-                    GetValuesFunc = currentValues => GetItemsAsValues(currentValues, Constants.Common.Objects.MyIdentifier.Guid, filterForIdentifiers),
+                    GetValuesFunc = currentValues => GetItemsAsValues(currentValues, Constants.Common.Objects.PersonalTag.Guid, filterForIdentifiers),
                     GetDisplayTextFunc = GetDisplayText,
                     ConvertToValuesFunc = ConvertToValues,
                     ConvertToStringFunc = ConvertToString
@@ -146,7 +146,7 @@ namespace Nortavex.Business.EmailRules
                 new EmailRuleAction
                 {
                     Name = "Assign the priority",
-                    GetValuesFunc = currentValues => GetItemAsValues(currentValues, Constants.Common.Objects.ActivityPriority.Guid, "Dimension_Active = 1"),
+                    GetValuesFunc = currentValues => GetItemAsValues(currentValues, Constants.Common.Objects.Priority.Guid, "Dimension_Active = 1"),
                     GetDisplayTextFunc = GetDisplayText,
                     ConvertToValuesFunc = ConvertToValues,
                     ConvertToStringFunc = ConvertToString
@@ -157,7 +157,7 @@ namespace Nortavex.Business.EmailRules
                 new EmailRuleAction
                 {
                     Name = "Assign the flag",
-                    GetValuesFunc = currentValues => GetItemAsValues(currentValues, Constants.Common.Objects.ActivityFlag.Guid, "Dimension_Active = 1"),
+                    GetValuesFunc = currentValues => GetItemAsValues(currentValues, Constants.Common.Objects.Flag.Guid, "Dimension_Active = 1"),
                     GetDisplayTextFunc = GetDisplayText,
                     ConvertToValuesFunc = ConvertToValues,
                     ConvertToStringFunc = ConvertToString
@@ -168,7 +168,7 @@ namespace Nortavex.Business.EmailRules
                 new EmailRuleAction
                 {
                     Name = "Assign the security",
-                    GetValuesFunc = currentValues => GetItemAsValues(currentValues, Constants.Common.Objects.ActivitySecurity.Guid, "Dimension_Active = 1"),
+                    GetValuesFunc = currentValues => GetItemAsValues(currentValues, Constants.Common.Objects.Security.Guid, "Dimension_Active = 1"),
                     GetDisplayTextFunc = GetDisplayText,
                     ConvertToValuesFunc = ConvertToValues,
                     ConvertToStringFunc = ConvertToString
@@ -545,7 +545,7 @@ WHERE Account_ID = {accountId}";
 (ProjectTask_Project_ID = {0}))";
 
             string restrictionSQL = String.Format(restriction, projectId);
-            return GetItemAsValues(currentValues, Constants.ProjectManagement.Objects.ProjectWorkpackage.Guid, restrictionSQL);
+            return GetItemAsValues(currentValues, Constants.Projects.Groups.WorkPackages.Guid, restrictionSQL);
         }
 
         protected object[] GetItemsAsValues(object[] currentValues, string objectGuid, string restrictionSQL = null)

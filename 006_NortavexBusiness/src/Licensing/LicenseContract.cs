@@ -65,7 +65,7 @@ namespace Nortavex.Business.Licensing
       this.Close();
     }
 
-    [CallableAction(mode:CallableActionMode.None)]
+    [CallableAction(ActionMode: CallableActionMode.None)]
     public async Task RevokeLicenseRequest()
     {
       this.Save();

@@ -35,7 +35,7 @@ namespace Nortavex.Business.Licensing
             var SQL = $@"SELECT UserMobileDevice_User_ID, UserMobileDevice_DeviceType
 FROM terpUsersMobileDevices
 WHERE UserMobileDevice_BOID = {DeviceRegistration.Id}";
-            DataTable table = portal.GetTable(SQL);
+            var table = portal.GetTable(SQL);
             return table.GetTableRows().Select(r => new MobileApplicationRegistration()
             {
                 UserId = Convert.ToInt64(r["UserMobileDevice_User_ID"]),

@@ -3,7 +3,6 @@ using System.Linq;
 using System.Text.RegularExpressions;
 using System.Threading;
 using Nortavex.BW2Client.Extensions;
-using Nortavex.Controls;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Tools;
@@ -50,8 +49,8 @@ namespace Nortavex.Business.Common.ItemEmails
                     continue;
                 }
 
-                text = ReplaceTextBlockPlaceholders(typedItem, FormattedTextConverter.ConvertToHtml(text));
-                body = FormattedTextConverter.AddHtmlContentAfterBookmark(body, bookmark, text, FormattedTextConverter.MergeOptions.None, null);
+                text = ReplaceTextBlockPlaceholders(typedItem, Nortavex.Controls.FormattedTextConverter.ConvertToHtml(text));
+                body = Nortavex.Controls.FormattedTextConverter.AddHtmlContentAfterBookmark(body, bookmark, text, Nortavex.Controls.FormattedTextConverter.MergeOptions.None, null);
             }
 
             return body;

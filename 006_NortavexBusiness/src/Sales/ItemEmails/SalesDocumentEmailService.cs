@@ -60,7 +60,7 @@ namespace Nortavex.Business.Sales.ItemEmails
             Replacements replacements = base.GetReplacements(item, recipientUniqueId, languageNumber, cultureInfo);
             replacements.Add("Currency", this.portal.Cache.GetItemTextShort(item.CurrencyId));
             replacements.Add("SalesDocument_Subject", item.Properties[Constants.Sales.Dimensions.SalesDocumentSubject].ValueAsString);
-            replacements.Add("SalesDocument_Remarks", item.Properties[Constants.Sales.Dimensions.SalesDocumentRemarks].ValueAsString.ConvertToPlainText());
+            replacements.Add("SalesDocument_Remarks", Nortavex.Controls.FormattedTextConverter.ConvertToPlainText(item.Properties[Constants.Sales.Dimensions.SalesDocumentRemarks].ValueAsString));
             replacements.Add("SalesDocument_Number", item.Properties[Constants.Sales.Dimensions.SalesDocumentNumber].ValueAsInt32);
             replacements.AddDateDayOfMonthYear("SalesDocument_Date", item.DocumentDate);
             replacements.AddDateDayOfMonthYear("SalesDocument_DateDue", item.Properties[Constants.Sales.Dimensions.SalesDocumentDateDue].ValueAsDateTime);
