@@ -61,6 +61,7 @@ using Nortavex.Business.Map;
 using Nortavex.Business.Preview.Activity.Appointment;
 using Nortavex.Business.Preview.Activity.Email;
 using Nortavex.Business.Preview.Activity.PortalTask;
+using Nortavex.Business.Preview.Activity.Product;
 using Nortavex.Business.Preview.CRM;
 using Nortavex.Business.Preview.CRM.Documents;
 using Nortavex.Business.Preview.CustomerService;
