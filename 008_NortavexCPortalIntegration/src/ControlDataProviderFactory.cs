@@ -1,9 +1,7 @@
 using System;
-using Nortavex.Business.Cms;
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.CPortalIntegration.DocumentManagement;
-using Nortavex.Shared.Utils;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Transport;
 

@@ -28,6 +28,13 @@ namespace Nortavex.CPortalIntegration
         public int Id { get; set; }
 
         /// <summary>
+        /// The ID of the document's business object, as the upsert reply carries it (read by the
+        /// document list).
+        /// </summary>
+        [Newtonsoft.Json.JsonProperty("boid", Required = Newtonsoft.Json.Required.DisallowNull, NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore)]
+        public int Boid { get; set; }
+
+        /// <summary>
         /// The GUID for the document.
         /// </summary>
         [Newtonsoft.Json.JsonProperty("guid", Required = Newtonsoft.Json.Required.DisallowNull, NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore)]

@@ -1,6 +1,6 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.Common.Filters;
+using static Nortavex.Business.Constants.Common.Filters;
 using Nortavex.CPortalIntegration.OpenAPIs;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement

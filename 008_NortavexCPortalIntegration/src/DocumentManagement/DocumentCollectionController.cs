@@ -1,9 +1,8 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.ObjectActions;
+using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
-using Nortavex.Business.Constants.Sql;
 using Nortavex.CPortalIntegration.DocumentManagement;
 using System;
 using System.Collections.Generic;

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BusinessObjects.ObjectActions;
+using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using Nortavex.BW2Client.Extensions;
@@ -93,14 +93,14 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
                 result.SetValue(i, "Document_Revision", item.Revision);
                 result.SetValue(i, "Document_Creation_User_ID", item.CreatedByUserId);
                 result.SetValue(i, "Document_Modification_User_ID", item.ModifiedByUserId);
-                result.SetValue(i, "Document_IsArchived", item.Archived);
+                result.SetValue(i, "Document_IsArchived", item.IsArchived);
                 result.SetValue(i, "Document_Archive", item.IsInvalid);
                 result.SetValue(i, "Document_Web_Active", item.IsWebActive);
                 result.SetValue(i, "Document_Modification_Date", item.ModificationDate);
                 result.SetValue(i, "Document_Creation_Date", item.CreationDate);
                 result.SetValue(i, "Document_Version", item.DocumentVersion);
                 result.SetValue(i, "Document_Versions_AutoSave", item.VersionsAutoSave);
-                result.SetValue(i, "Document_RecycleBinDate", item.DeletionDate);
+                result.SetValue(i, "Document_RecycleBinDate", item.DateOfDeletion);
                 // A document that was never deleted has no deleting user and is stored as 0.
                 result.SetValue(i, "Document_RecycleBin_User_ID", item.DeletedByUserId ?? 0);
                 result.SetValue(i, "Document_SerialLetter_Status_Dimension_ID", item.SerialLetterStatus);

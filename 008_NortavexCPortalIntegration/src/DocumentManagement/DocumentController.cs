@@ -16,14 +16,12 @@ using Nortavex.BW2Client.Extensions;
 using Nortavex.Business;
 using Nortavex.Business.CRM.Documents;
 using Nortavex.Business.Common;
-using Nortavex.Business.Constants.Common;
-using Nortavex.Core.Business.FileInfoServices;
-using Nortavex.Core.Business.VirusScanService;
+using static Nortavex.Business.Constants.Common;
 using Nortavex.CPortalIntegration.DocumentManagement.Commands;
 using Nortavex.ObjectModel;
-using Nortavex.Shared.Extensions;
 using Common = Nortavex.Business.Constants.Common;
 using Control = OblaTec.BW2Browser.Forms.Control;
+using Style = OblaTec.BW2Browser.Forms.Style;
 using MenuItem = OblaTec.BW2Browser.Tools.MenuItem;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement
@@ -81,6 +79,8 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
         public bool Visible => this.Host != null && this.Host.Visible;
 
         public Style CurrentStyle => this.Portal.Application.CurrentStyle;
+
+        public ActionCallerInfo ActionCallerInfo { get; set; }
 
         public string PictureKey => this.model.BusinessItem.PictureKey;
 
@@ -149,7 +149,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
                 var tg = sender as TreeGrid;
                 if (string.Equals(e.Name, "MenuItemsRefreshed", StringComparison.CurrentCultureIgnoreCase))
                 {
-                    tg.MenuItem["DeleteItem"].CurrentToolTipText = this.Portal.Translation.GetTranslationText("DeleteSecurityItem");
+                    tg.MenuItem.get_Item("DeleteItem").CurrentToolTipText = this.Portal.Translation.GetTranslationText("DeleteSecurityItem");
                 }
                 else if (string.Equals(e.Name, "MenuItem.DeleteItem", StringComparison.CurrentCultureIgnoreCase))
                 {
@@ -175,7 +175,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
                     // not write the value itself. The change is saved through the model instead.
                     beforeStopEdit.EditProperty = null;
                     beforeStopEdit.Handled = true;
-                    this.model.UpdateSecurityItem(tg.InnerTable.GetValueAsInt64(beforeStopEdit.RowIndex, "ItemSecuritySetting_Item_ID"), tg.InnerTable.Columns[beforeStopEdit.ColumnIndex].Name, newValue).ConfigureAwait(false).GetAwaiter().GetResult();
+                    this.model.UpdateSecurityItem(tg.InnerTable.GetValueAsInt64(beforeStopEdit.RowIndex, "ItemSecuritySetting_Item_ID"), tg.InnerTable.Columns.get_Column(beforeStopEdit.ColumnIndex).Name, newValue).ConfigureAwait(false).GetAwaiter().GetResult();
                 }
             }
         }
@@ -282,7 +282,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
         /// </summary>
         private void ConfigureControlState()
         {
-            this.Host.Containers["ContainerRelations"].Pages["pageSecurity"].Visible = this.model.HasCustomSecurity;
+            ((OblaTec.BW2Browser.Forms.Container)this.Host.get_ControlContainer("ContainerRelations")).Pages["pageSecurity"].Visible = this.model.HasCustomSecurity;
             if (this.model.BusinessItem.Properties["Document_IsAttachment"].ValueAsBoolean || this.model.OwnerUserId != Portal.User.ID)
             {
                 this.Host["TGSecurity"].Enabled = false;
@@ -319,7 +319,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             // page's visibility follows it.
             if (sender.Name == "Document_Private_Dimension_ID")
             {
-                this.Host.Containers["ContainerRelations"].Pages["pageSecurity"].Visible = this.model.HasCustomSecurity;
+                ((OblaTec.BW2Browser.Forms.Container)this.Host.get_ControlContainer("ContainerRelations")).Pages["pageSecurity"].Visible = this.model.HasCustomSecurity;
             }
 
             if (sender.Name == "Item_MutationDate" || sender.Name == "Item_CreationDate" || sender.Name.EndsWith("_Priority_Dimension_ID") || sender.Name.EndsWith("_Flag_Dimension_ID"))
@@ -527,7 +527,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             }
 
             var guid = ExtractGuid(key, prefix, prefixStartIndex);
-            if ((guid == Common.Objects.Tag.Guid) || (guid == Common.Objects.PersonalTag.Guid))
+            if ((guid == Business.Constants.Common.Objects.Tag.Guid) || (guid == Business.Constants.Common.Objects.PersonalTag.Guid))
             {
                 // Null means the user cancelled or chose nothing, and nothing is added.
                 var values = this.GetValueForManageRelationAction(guid, null);
@@ -541,7 +541,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
                 var button1 = new MessageBoxButton();
                 var values = FetchItemIds(guid, ref button1);
 
-                if (button1 == MessageBoxButton.ButtonOK)
+                if (button1 == MessageBoxButton.OK)
                 {
                     this.model.AddDocumentLinksAsync(values).ConfigureAwait(false).GetAwaiter().GetResult();
                 }
@@ -603,7 +603,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             // is assigned even when the user cancels, but false is returned in that case.
             value = this.model.BusinessItem.Browse(prop.BrowseGUID, Convert.ToInt64(prop.Value), rule, string.Empty, ref button);
 
-            if (button == MessageBoxButton.ButtonCancel)
+            if (button == MessageBoxButton.Cancel)
             {
                 return false;
             }
@@ -618,7 +618,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
 
         public async Task OnAddRelationAction(string relationObjectGuid, long[] values)
         {
-            if (relationObjectGuid == Common.Objects.Tag.Guid || relationObjectGuid == Common.Objects.PersonalTag.Guid)
+            if (relationObjectGuid == Business.Constants.Common.Objects.Tag.Guid || relationObjectGuid == Business.Constants.Common.Objects.PersonalTag.Guid)
             {
                 await this.model.AddTagItem(values.Select(c => (int)c).ToArray()).ConfigureAwait(false);
             }
@@ -630,7 +630,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
 
         public async Task OnRemoveRelationAction(string relationObjectGuid, long[] values)
         {
-            if (relationObjectGuid == Common.Objects.Tag.Guid || relationObjectGuid == Common.Objects.PersonalTag.Guid)
+            if (relationObjectGuid == Business.Constants.Common.Objects.Tag.Guid || relationObjectGuid == Business.Constants.Common.Objects.PersonalTag.Guid)
             {
                 await this.model.DeleteTagItem(values.Select(c => (int)c).ToArray()).ConfigureAwait(false);
             }
@@ -640,12 +640,12 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             }
 
             // Uses null-conditionals because this can run when no form is shown.
-            this.Host?.Controls["TreeGridRelations"]?.Refresh();
+            this.Host?["TreeGridRelations"]?.Refresh();
         }
 
         public long[] GetValueForManageRelationAction(string relationObjectGuid, IEnumerable<ItemUniqueId> ownerKeys)
         {
-            if (relationObjectGuid == Common.Objects.Tag.Guid || relationObjectGuid == Common.Objects.PersonalTag.Guid)
+            if (relationObjectGuid == Business.Constants.Common.Objects.Tag.Guid || relationObjectGuid == Business.Constants.Common.Objects.PersonalTag.Guid)
             {
                 var tags = this.model.GetDocumentTags().ConfigureAwait(false).GetAwaiter().GetResult();
                 // "0=1" matches nothing, so with no tags on the document the browse list is empty.
@@ -665,12 +665,12 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
 
         private long[] GetRelationValues(string relationObjectGuid, string restriction)
         {
-            var button = MessageBoxButton.ButtonOK;
+            var button = MessageBoxButton.OK;
             var values = this.model.BusinessItem.BrowseMultiSelect(relationObjectGuid, restriction, string.Empty, ref button);
 
             // Cancel, null and an empty selection all lead to null, so callers only need to check
             // for null.
-            if (button == MessageBoxButton.ButtonCancel || values == null || values.Length == 0)
+            if (button == MessageBoxButton.Cancel || values == null || values.Length == 0)
             {
                 return null;
             }

@@ -1,7 +1,6 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using Nortavex.Business.Constants.DocumentManagement;
-using Nortavex.Business.Constants.Sql;
+using static Nortavex.Business.Constants.DocumentManagement;
 using System;
 using DocumentManagementFilters = Nortavex.Business.Constants.DocumentManagement.Filters;
 

@@ -2,9 +2,8 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BusinessSuite.Common;
-using CPortalClient;
 using Nortavex.Business;
-using Nortavex.Business.Constants.DocumentManagement;
+using static Nortavex.Business.Constants.DocumentManagement;
 using Nortavex.Business.CRM.Documents;
 using Nortavex.CPortalIntegration.DocumentManagement.Commands;
 using Nortavex.CPortalIntegration.DocumentManagement.Services;
@@ -58,8 +57,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             commandsFactory = new DocumentModelCommandsFactory(portal);
 
             BusinessItem = portal.CreateItem(
-                "a2afab7c-797d-4741-8a90-f8db5eb1582e",
-                manageEvents: true);
+                "a2afab7c-797d-4741-8a90-f8db5eb1582e");
             UserSetting = this.portal.User.GetSetting(BusinessObjectGuid);
             UserSetting.Read();
 
@@ -70,11 +68,11 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             foreach (var pi in bo.PropertyInfos)
             {
                 var bp = BusinessItem.Properties.Add(
-                    name: pi.Name,
-                    type: pi.DataType,
-                    managed: true,
-                    contentType: OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Normal,
-                    visibility: 0);
+                    Name: pi.Name,
+                    DataType: pi.DataType,
+                    ListStrict: true,
+                    ContentType: OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal,
+                    MaxLength: 0);
                 if (!string.IsNullOrEmpty(pi.BrowseGUID))
                 {
                     bp.BrowseGUID = pi.BrowseGUID;
@@ -87,7 +85,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             // document.
             EditSecurityItemProperty = BusinessItem.Properties.Add(
                 "Runtime_Edit_SecurityItem_Bit",
-                BusinessProperty.BusinessPropertyDataTypeEnum.typeBit,
+                BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean,
                 true);
 
             connection = ContainerFactory.GetItem<ICPortalConnection>();

@@ -1,6 +1,6 @@
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.ObjectActions;
+using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using System.Collections.Generic;

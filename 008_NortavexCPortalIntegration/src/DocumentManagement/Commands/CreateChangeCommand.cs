@@ -1,4 +1,4 @@
-using Nortavex.Business.Constants;
+using static Nortavex.Business.Constants;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {

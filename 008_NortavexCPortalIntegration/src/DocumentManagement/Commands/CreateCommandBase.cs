@@ -34,7 +34,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
         public override Task Execute( CommandExecutionParameters executionParameters )
         {
             var createItemActionService = ContainerFactory.GetItem<ICreateItemActionService>();
-            createItemActionService.InvokeAction( document.BusinessItem, Key );
+            createItemActionService.InvokeAction( document.BusinessItem, Key, null, null );
             return Task.CompletedTask;
         }
     }

@@ -2,8 +2,6 @@ using System;
 using System.IO;
 using System.Threading.Tasks;
 
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 using Nortavex.CPortalIntegration.DocumentManagement.Services;
 using Nortavex.Utils;
 

@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using System.Linq;
 using OblaTec.BW2Browser;
-using OblaTec.BW2Browser.BusinessObjects.ObjectActions;
+using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using OblaTec.BW2Browser.Infos;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
@@ -234,8 +234,8 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
                     }
                     else if( command is CommandGroup )
                     {
-                        actionInfoForSetting.Type = ActionInfo.ActionType.Group;
-                        actionInfoForSetting.GroupStructureType = ActionInfo.GroupStructureType.DropDown;
+                        actionInfoForSetting.Type = ActionInfo.ActionType.MenuStructure;
+                        actionInfoForSetting.GroupStructureType = ActionInfo.GroupStructureType.SubStructure;
                     }
                 }
             }

@@ -2,9 +2,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Global;
 using System;
 using System.Threading.Tasks;
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.Business.Interfaces;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 using Nortavex.CPortalIntegration.DocumentManagement.Services;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands

@@ -1,9 +1,6 @@
 using OblaTec.BW2Browser;
 using System.Threading.Tasks;
 using System.Windows.Forms;
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.Business.Interfaces;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 using Nortavex.CPortalIntegration.DocumentManagement.Services;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands

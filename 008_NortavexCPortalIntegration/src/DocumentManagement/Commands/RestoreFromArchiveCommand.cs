@@ -4,8 +4,6 @@ using OblaTec.BW2Browser.JobEngine;
 using System;
 using System.Collections.Specialized;
 using System.Threading.Tasks;
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {

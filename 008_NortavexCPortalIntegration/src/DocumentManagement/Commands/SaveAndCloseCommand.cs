@@ -1,6 +1,4 @@
 using System.Threading.Tasks;
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {

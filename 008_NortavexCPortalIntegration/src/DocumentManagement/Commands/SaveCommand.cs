@@ -1,7 +1,5 @@
 using System.Linq;
 using System.Threading.Tasks;
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 using Nortavex.CPortalIntegration.DocumentManagement.Services;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands

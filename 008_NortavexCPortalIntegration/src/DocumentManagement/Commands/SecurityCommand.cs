@@ -4,8 +4,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Threading.Tasks;
 using Nortavex.Business.CRM.Documents;
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 using Nortavex.CPortalIntegration.DocumentManagement.Services;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands

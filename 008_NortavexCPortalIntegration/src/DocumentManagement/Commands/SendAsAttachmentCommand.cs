@@ -1,7 +1,5 @@
 using OblaTec.BW2Browser;
 using System.Threading.Tasks;
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {

@@ -1,8 +1,6 @@
 using OblaTec.BW2Browser;
 using System;
 using System.Threading.Tasks;
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 {

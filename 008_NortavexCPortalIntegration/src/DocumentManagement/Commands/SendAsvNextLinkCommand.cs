@@ -51,7 +51,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
                 }, executionParameters.CancellationToken);
                 // The stored link is reopened silently by the id the server returns, so the e-mail
                 // uses the persisted record.
-                documentWebAccessLink = document.BusinessItem.Portal.OpenTypedItem<DocumentWebAccessLink>(response.DocumentWebAccessId, Constants.DocumentManagement.Objects.DocumentWebLink.Id, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Silent);
+                documentWebAccessLink = document.BusinessItem.Portal.OpenTypedItem<DocumentWebAccessLink>(response.DocumentWebAccessId, Constants.DocumentManagement.Objects.DocumentWebLink.Id, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
                 try
                 {
                     documentWebAccessLink.CreatevNextLinkEmail(response.Link, documentWebAccessLink.LinkText).Show();

@@ -1,8 +1,5 @@
 using OblaTec.BW2Browser;
 using System.Threading.Tasks;
-using Nortavex.Business.CRM.Documents.Connector;
-using Nortavex.Business.Interfaces;
-using Nortavex.CPortalIntegration.DocumentManagement.Models;
 using Nortavex.CPortalIntegration.DocumentManagement.Services;
 
 namespace Nortavex.CPortalIntegration.DocumentManagement.Commands

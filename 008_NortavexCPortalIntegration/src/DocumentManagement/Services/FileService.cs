@@ -10,18 +10,15 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
     using System.Windows.Forms;
     using OblaTec.BW2Browser;
     using OblaTec.BW2Browser.BusinessObjects;
-    using OblaTec.BW2Browser.BusinessObjects.Collections;
     using OblaTec.BW2Browser.SystemSolution;
+    using Portal = OblaTec.BW2Browser.Portal;
     using OblaTec.BW2Global;
     using OblaTec.BusinessSuite.Documents;
     using Diagnostics;
     using Nortavex.Diagnostics.Extensions;
     using Business.CRM.Documents;
-    using PortalTranslationService;
     using Microsoft.VisualBasic;
     using Nortavex.Business;
-    using Nortavex.Business.Configuration;
-    using Nortavex.Core;
     using Constants = Business.Constants;
     using Nortavex.Utils;
 
