@@ -1,7 +1,7 @@
 // Stand-in for the customer portal's REST API (no such server can be had here): an HttpListener
 // on 127.0.0.1 that keeps documents, their tags and file contents in memory and answers
-// /api/v1/PrimeDocument/... calls (JSON bodies, ids in the path, multipart uploads) the way the
-// client expects; failures come back as problem-details JSON.
+// /api/v1/PrimeDocument/... calls (JSON bodies, ids in the path, multipart uploads, list queries
+// with filters) the way the client expects; failures come back as problem-details JSON.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -107,6 +107,7 @@ namespace CPortalStandIn
         {
           case "POST UpsertDocument": UpsertDocument(context); return;
           case "GET GetPrimeDocument": GetDocument(context, id); return;
+          case "POST GetPrimeDocuments": GetDocuments(context); return;
           case "GET GetTags": GetTags(context, id); return;
           case "POST UpsertDocumentTag": UpsertDocumentTag(context); return;
           case "POST UploadContent": UploadContent(context, id); return;
@@ -150,10 +151,55 @@ namespace CPortalStandIn
     {
       JObject document;
       if (!m_Documents.TryGetValue(id, out document)) { NotFound(context.Response, id); return; }
+      Json(context.Response, WithSize(document));
+    }
+
+    // A copy of the document with the size of its content.
+    private JObject WithSize(JObject document)
+    {
       var reply = (JObject)document.DeepClone();
       byte[] content;
-      reply["sizeInBytes"] = m_Contents.TryGetValue(id, out content) ? content.Length : 0;
-      Json(context.Response, reply);
+      reply["sizeInBytes"] = m_Contents.TryGetValue((int)document["id"], out content) ? content.Length : 0;
+      return reply;
+    }
+
+    // The document fields that a "MultiLong" filter of a list query can name.
+    private static readonly Dictionary<string, string> MultiLongFields = new Dictionary<string, string>
+    {
+      { "Owner", "ownerUserId" }, { "CreatedByUser", "createdByUserId" }, { "CheckOutUser", "checkOutUserId" },
+      { "Flag", "flagDimensionId" }, { "Priority", "priorityDimensionId" }, { "Language", "languageDimensionId" },
+    };
+
+    /// <summary>
+    /// A list query: status 1 asks for the recycle bin (documents with a deletion date), 0 for the
+    /// rest; the search value is looked for in name and subject; every "MultiLong" filter on a
+    /// field above must hold; "limit" caps the count. Any other filter is refused.
+    /// </summary>
+    private void GetDocuments(HttpListenerContext context)
+    {
+      var query = ReadJson(context.Request);
+      IEnumerable<JObject> result = m_Documents.Values;
+      bool deleted = (int?)query["status"] == 1;
+      result = result.Where(d => (d["dateOfDeletion"] != null && d["dateOfDeletion"].Type != JTokenType.Null) == deleted);
+      string search = (string)query["searchValue"];
+      if (!string.IsNullOrEmpty(search))
+      {
+        result = result.Where(d => new[] { (string)d["name"], (string)d["subject"] }.Any(t => t != null && t.IndexOf(search, StringComparison.OrdinalIgnoreCase) >= 0));
+      }
+      foreach (JObject filter in (query["filters"] as JArray ?? new JArray()))
+      {
+        string field;
+        if ((string)filter["type"] != "MultiLong" || !MultiLongFields.TryGetValue((string)filter["name"] ?? "", out field))
+        {
+          ValidationProblem(context.Response, "filters", "The stand-in does not filter by " + filter.ToString(Newtonsoft.Json.Formatting.None) + ".");
+          return;
+        }
+        var values = filter["values"].Select(v => (long)v).ToList();
+        result = result.Where(d => d[field] != null && d[field].Type != JTokenType.Null && values.Contains((long)d[field])).ToList();
+      }
+      int limit = (int?)query["limit"] ?? 0;
+      if (limit > 0) { result = result.Take(limit); }
+      Json(context.Response, new JArray(result.Select(WithSize)));
     }
 
     private void GetTags(HttpListenerContext context, int id)

@@ -84,6 +84,27 @@ namespace Nortavex.CPortalIntegration.Tests
         }
 
         [Fact]
+        public void ListedDocumentsAreNarrowedByTheQuerysFilters()
+        {
+            var offer = client.ApiV1PrimeDocumentUpsertDocumentAsync(new UpsertDocumentCommand { Name = "Offer", FlagDimensionId = 5 }).Result;
+            client.ApiV1PrimeDocumentUpsertDocumentAsync(new UpsertDocumentCommand { Name = "Contract", FlagDimensionId = 6 }).Wait();
+            using (var stream = new MemoryStream(new byte[] { 1, 2, 3 }))
+            {
+                client.ApiV1PrimeDocumentUploadContentAsync(offer.Id, new FileParameter(stream, "offer.docx")).Wait();
+            }
+
+            var flagged = client.ApiV1PrimeDocumentGetPrimeDocumentsAsync(new GetPrimeDocumentsQuery
+            {
+                Filters = new IPrimeDocumentFilter[] { new OpenAPIs.FilterForMultiLong("Flag", new long[] { 5 }) },
+                Status = PrimeDocumentStatus.Active,
+            }).Result;
+            var deleted = client.ApiV1PrimeDocumentGetPrimeDocumentsAsync(new GetPrimeDocumentsQuery { Status = PrimeDocumentStatus.Deleted }).Result;
+
+            Assert.Equal(new[] { "Offer:3" }, flagged.Select(d => d.Name + ":" + d.SizeInBytes));
+            Assert.Empty(deleted);
+        }
+
+        [Fact]
         public void ErrorRepliesThrowApiExceptionWithStatusAndBody()
         {
             var notFound = Assert.Throws<ApiException>(() => Unwrap(() => client.ApiV1PrimeDocumentGetPrimeDocumentAsync(4711).Wait()));
