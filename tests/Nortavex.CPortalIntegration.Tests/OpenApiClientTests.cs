@@ -115,6 +115,11 @@ namespace Nortavex.CPortalIntegration.Tests
             Assert.Equal(400, invalid.StatusCode);
             Assert.Contains("The document needs a name.", invalid.Response);
 
+            // The portal's reply becomes the message shown to the user: the detail, else the
+            // validation messages of all fields.
+            Assert.Equal("There is no document 4711.", Exceptions.CPortalIntegrationException.Create(notFound).Message);
+            Assert.Equal("The document needs a name.", Exceptions.CPortalIntegrationException.Create(invalid).Message);
+
             var unauthorized = new OpenApiClient(new CPortalConnectionSettings { BaseUrl = client.BaseUrl, Token = "wrong" }, httpClient, null);
             var refused = Assert.Throws<ApiException>(() => Unwrap(() => unauthorized.ApiV1PrimeDocumentGetPrimeDocumentAsync(1).Wait()));
             Assert.Equal(401, refused.StatusCode);

@@ -2,7 +2,6 @@ using Newtonsoft.Json;
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using Nortavex.Shared;
 using static System.String;
 
 namespace Nortavex.CPortalIntegration.Exceptions
