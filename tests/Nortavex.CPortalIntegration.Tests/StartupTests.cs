@@ -17,6 +17,11 @@ namespace Nortavex.CPortalIntegration.Tests
 
             Assert.False(connection.IsConfigured);
             Assert.Throws<InvalidOperationException>(() => connection.Client);
+
+            // Without a connection the grids and forms of documents get no portal data provider.
+            var factory = new ControlDataProviderFactory(null, null);
+            Assert.Null(factory.GetControlTableDataProvider(Business.Constants.DocumentManagement.Objects.Documents.Guid, "TreeGrid"));
+            Assert.Null(factory.GetControlDataProvider(Business.Constants.DocumentManagement.Objects.Document.Guid, 1));
         }
     }
 }
