@@ -7,7 +7,6 @@ using Nortavex.Controls.Explorer;
 using System.Web;
 using Nortavex.Utils;
 using Nortavex.Workflows;
-using static Nortavex.BusinessViews.BrowserLib.BackgroundTreeDataLoader;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;
 using System.Data;

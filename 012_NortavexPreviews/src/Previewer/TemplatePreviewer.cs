@@ -10,7 +10,7 @@ using OblaTec.BW2Browser;
 
 namespace Nortavex.Previews.Previewer
 {
-    interface ITemplatePreviewer : IPreviewer<ViewTemplateInfo>
+    public interface ITemplatePreviewer : IPreviewer<ViewTemplateInfo>
     {
 
     }

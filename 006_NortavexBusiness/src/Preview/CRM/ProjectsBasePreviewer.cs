@@ -1,7 +1,7 @@
 using System.Collections.Generic;
 using Nortavex.BW2Client.Extensions;
 
-using Constants = CYRIVO.BusinessSuite.Constants;
+using Constants = Nortavex.Business.Constants;
 
 namespace Nortavex.Business.Preview.CRM
 {

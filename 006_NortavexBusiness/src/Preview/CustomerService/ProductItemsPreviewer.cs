@@ -11,11 +11,9 @@ using Nortavex.ObjectModel;
 using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using static Nortavex.Shared.Capabilities.Constants;
-using static Nortavex.Shared.Capabilities.Constants.Sales;
-using Capabilities = Nortavex.Shared.Capabilities.Capabilities;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.Sales;
 using Constants = Nortavex.Business.Constants;
-using ObjectsProject = Nortavex.Shared.Objects.Project;
 
 namespace Nortavex.Business.Preview.CustomerService
 {

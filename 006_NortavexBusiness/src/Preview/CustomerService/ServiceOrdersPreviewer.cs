@@ -9,10 +9,9 @@ using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using static Nortavex.Shared.Capabilities.Constants;
-using Capabilities = Nortavex.Shared.Capabilities.Capabilities;
+using static Nortavex.Business.Constants;
 using Constants = Nortavex.Business.Constants;
-using FieldNames = Nortavex.Shared.Capabilities.Constants.CustomerServices.Fields;
+using FieldNames = Nortavex.Business.Constants.CustomerServices.Fields;
 using ObjectsProject = Nortavex.Shared.Objects.Project;
 
 namespace Nortavex.Business.Preview.CustomerService

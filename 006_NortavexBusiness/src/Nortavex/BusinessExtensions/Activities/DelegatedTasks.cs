@@ -6,6 +6,7 @@ using Nortavex.Utils;
 using Nortavex.BW2Client.Extensions;
 using Newtonsoft.Json;
 using Nortavex.Controls;
+using Nortavex.Business.Preview;
 
 namespace Nortavex.BusinessExtensions.Activities
 {

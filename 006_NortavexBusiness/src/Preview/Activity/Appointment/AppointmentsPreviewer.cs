@@ -6,8 +6,6 @@ using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using Capabilities = Nortavex.Shared.Capabilities.Capabilities;
-using ObjectsProject = Nortavex.Shared.Objects.Project;
 
 namespace Nortavex.Business.Preview.Activity.Appointment
 {

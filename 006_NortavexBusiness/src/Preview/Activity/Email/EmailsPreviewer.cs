@@ -7,7 +7,7 @@ using System.Linq;
 using System.Linq.Expressions;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Global;
-using Constants = Nortavex.Business.Common.Constants;
+using Constants = Nortavex.Business.Constants;
 using static OblaTec.BW2Browser.BusinessObjects.ObjectActions;
 using Nortavex.Previews.Previewer;
 using Nortavex.BW2Client.Extensions;
@@ -28,7 +28,7 @@ namespace Nortavex.Business.Preview.Activity.Email
         protected override string WidgetUserSettingsKey => "EmailsWidgetUserSettingsKey";
         protected override string ActivitiesPreviewTemplateCode => "EmailDetails";
 
-        protected override Nortavex.Common.Constants.Info ObjectInfo =>
+        protected override Constants.Info ObjectInfo =>
             Nortavex.Business.Constants.Activities.Objects.Email;
 
         /// <summary>
@@ -48,20 +48,20 @@ namespace Nortavex.Business.Preview.Activity.Email
             {
                 new ViewColumnInfo
                 {
-                    FieldName = Nortavex.Common.Constants.Activities.Mappings.Activity_From,
-                    CaptionKey = Nortavex.Common.Constants.Activities.Mappings.Activity_From,
+                    FieldName = Constants.Activities.Mappings.Activity_From,
+                    CaptionKey = Constants.Activities.Mappings.Activity_From,
                 },
                 new ViewColumnInfo
                 {
-                    FieldName = Nortavex.Common.Constants.Activities.Mappings.Activity_To,
-                    CaptionKey = Nortavex.Common.Constants.Activities.Mappings.Activity_To,
+                    FieldName = Constants.Activities.Mappings.Activity_To,
+                    CaptionKey = Constants.Activities.Mappings.Activity_To,
                 },
             };
             // ToDictionary throws if two base columns share a FieldName.
             var viewColumnInfoDictionary = columns.ToDictionary( i => i.FieldName );
             // Renames the start-date column caption; the base columns must include
             // Activity_DateStart or the indexer throws.
-            viewColumnInfoDictionary[Nortavex.Common.Constants.Activities.Mappings.Activity_DateStart].CaptionKey = "*Date";
+            viewColumnInfoDictionary[Constants.Activities.Mappings.Activity_DateStart].CaptionKey = "*Date";
             // Sender and recipient are inserted at position 6, which requires the base list to
             // hold at least six columns.
             columns.InsertRange( 6, newColumns );
@@ -72,7 +72,7 @@ namespace Nortavex.Business.Preview.Activity.Email
             filters.Add(
                 new ViewGridColumnDateFilterInfo
                 {
-                    FieldName = Nortavex.Common.Constants.Activities.Mappings.Activity_DateStart,
+                    FieldName = Constants.Activities.Mappings.Activity_DateStart,
                     WithTime = false,
                     FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateStartColumnFilterCaptionKey),
                 } );

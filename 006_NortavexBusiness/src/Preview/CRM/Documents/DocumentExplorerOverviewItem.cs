@@ -6,6 +6,7 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
+using OblaTec.BusinessSuite;
 using Application = OblaTec.BW2Browser.Application;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.BW2Client.Extensions.Grid;
