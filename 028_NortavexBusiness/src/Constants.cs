@@ -70,6 +70,43 @@ namespace Nortavex.Business
         }
 
         /// <summary>
+        /// A translation key (a caption or message the portal's translations hold), by name.
+        /// </summary>
+        public class TranslationKeyInfo
+        {
+            public readonly string Key;
+
+            public TranslationKeyInfo(string key)
+            {
+                Key = key;
+            }
+        }
+
+        /// <summary>
+        /// Names of the images that preview columns show in their headers.
+        /// </summary>
+        public static class Preview
+        {
+            public static class Images
+            {
+                public const string TableColumnHeaderPriority = "table_columnheader_priority";
+                public const string TableColumnHeaderFlag = "table_columnheader_flag";
+            }
+        }
+
+        /// <summary>
+        /// Messages shared by all modules.
+        /// </summary>
+        public static class Shared
+        {
+            public static class Messages
+            {
+                public static readonly TranslationKeyInfo BW2ItemDeletePrompt = new TranslationKeyInfo("BW2ItemDeletePrompt");
+                public static readonly TranslationKeyInfo BW2ItemsDeletePrompt = new TranslationKeyInfo("BW2ItemsDeletePrompt");
+            }
+        }
+
+        /// <summary>
         /// Info for a BusinessObjectGroup. The membership queries read the portal's configuration
         /// on every call, so they are never cached here.
         /// </summary>
@@ -312,6 +349,8 @@ namespace Nortavex.Business
         public static class Events
         {
             public const string RowCellClickAction = "RowCellClickAction";
+            public const string NewItem = "NewItem";
+            public const string DeleteItem = "DeleteItem";
         }
 
         /// <summary>
@@ -335,9 +374,21 @@ namespace Nortavex.Business
             public static class Fields
             {
                 public const string Activity_DateStart = "Activity_DateStart";
+                public const string Activity_ID = "Activity_ID";
+                public const string Activity_From = "Activity_From";
+                public const string Activity_To = "Activity_To";
                 public const string Activity_DateEnd = "Activity_DateEnd";
                 public const string Activity_AssignedTo_Personnel_ID = "Activity_AssignedTo_Personnel_ID";
                 public const string Activity_AssignedTo_Team_ID = "Activity_AssignedTo_Team_ID";
+            }
+
+            /// <summary>
+            /// The appointments preview: its user settings key and the template of its details.
+            /// </summary>
+            public static class Appointments
+            {
+                public const string WidgetUserSettingsKey = "AppointmentsWidgetUserSettingsKey";
+                public const string ActivityDetailsPreviewTemplateCode = "ActivityDetails";
             }
 
             /// <summary>
@@ -1309,8 +1360,20 @@ namespace Nortavex.Business
                     public const string SalesDocumentItem_ID = "MaintenanceObjectSalesItem_SalesDocumentItem_ID";
                 }
             }
+            /// <summary>
+            /// User settings keys of the service order and product item previews.
+            /// </summary>
+            public static class ServiceOrders
+            {
+                public const string WidgetUserSettingsKey = "ServiceOrdersWidgetUserSettingsKey";
+            }
+            public static class ProductItems
+            {
+                public const string WidgetUserSettingsKey = "ProductItemsWidgetUserSettingsKey";
+            }
             public static class Objects
             {
+                public static readonly Nortavex.Business.Constants.TranslationKeyInfo PositionShort = new Nortavex.Business.Constants.TranslationKeyInfo("PositionShort");
                 public static readonly Nortavex.Business.Constants.Info MeansOfPayment = new Nortavex.Business.Constants.Info("2e0f9d23-b116-4919-a189-f6310e53221c");
                 public static readonly Nortavex.Business.Constants.Info SupportRequest = new Nortavex.Business.Constants.Info("7722e5a1-0fec-4dde-9037-94395ca1daf7");
                 public static readonly Nortavex.Business.Constants.Info SupportRequestStatus = new Nortavex.Business.Constants.Info("9e7f107f-18e1-4d39-ae9f-d81803535672");
@@ -1680,8 +1743,31 @@ namespace Nortavex.Business
                     Constants.Common.Objects.PersonalTag.Guid
                 };
             }
+            /// <summary>
+            /// Caption keys of the shared fields (a leading "*" looks the rest up as a suffix).
+            /// </summary>
+            public static class Fields
+            {
+                public static class Templates
+                {
+                    public const string Text = "*_Text";
+                    public const string Quantity = "*_Quantity";
+                    public const string Unit_ID = "*_Unit_ID";
+                }
+            }
+            public static class Commands
+            {
+                public static readonly Nortavex.Business.Constants.TranslationKeyInfo Delete = new Nortavex.Business.Constants.TranslationKeyInfo("Delete");
+            }
             public static class Objects
             {
+                /// <summary>
+                /// Caption keys of objects all modules name.
+                /// </summary>
+                public static readonly Nortavex.Business.Constants.TranslationKeyInfo Due = new Nortavex.Business.Constants.TranslationKeyInfo("Due");
+                public static readonly Nortavex.Business.Constants.TranslationKeyInfo Date = new Nortavex.Business.Constants.TranslationKeyInfo("Date");
+                public static readonly Nortavex.Business.Constants.TranslationKeyInfo Contact = new Nortavex.Business.Constants.TranslationKeyInfo("Contact");
+                public static readonly Nortavex.Business.Constants.TranslationKeyInfo Project = new Nortavex.Business.Constants.TranslationKeyInfo("Project");
                 public static readonly Nortavex.Business.Constants.Info BusinessObject = new Nortavex.Business.Constants.Info("6757bd16-bb73-4418-96b9-0371e087edee");
                 public static readonly Nortavex.Business.Constants.Info Tag = new Nortavex.Business.Constants.Info("bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b");
                 public static readonly Nortavex.Business.Constants.Info PersonalTag = new Nortavex.Business.Constants.Info("9c8da30c-6cad-4b2c-af39-4ebfebd93a70");

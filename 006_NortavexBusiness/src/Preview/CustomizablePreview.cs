@@ -618,7 +618,8 @@ namespace Nortavex.Business.Preview
         {
             // The action receives both the main selection and the additional selection from the
             // grid.
-            var selectedIds = MainGrid.GetSelectedIDs(out var additionalSelectedIds);
+            long[] additionalSelectedIds = null;
+            var selectedIds = MainGrid.GetSelectedIDs(ref additionalSelectedIds);
 
             await actionTask(selectedIds, additionalSelectedIds);
         }
@@ -649,11 +650,11 @@ namespace Nortavex.Business.Preview
         /// </summary>
         private static readonly IDictionary<Type, LayoutTypeEnum> layoutTypes = new Dictionary<Type, LayoutTypeEnum>()
         {
-            {typeof(OblaTec.BusinessSuite.KnowledgeDesktop.ExplorerPlus), LayoutTypeEnum.SingleViewColumsOnlyLayout },
-            {typeof(Nortavex.Business.Common.Explorer.ExplorerItem), LayoutTypeEnum.SingleViewColumsOnlyLayout },
-            {typeof(OblaTec.BW2Browser.BusinessObjects.BrowseLayoutItem), LayoutTypeEnum.MultiViewLayout },
-            {typeof(OblaTec.BusinessSuite.KnowledgeDesktop.ExplorerView), LayoutTypeEnum.SingleViewRowsOnlyLayout },
-            {typeof(OblaTec.BusinessSuite.KnowledgeDesktop.Explorer), LayoutTypeEnum.SingleViewRowsOnlyLayout }
+            {typeof(OblaTec.BusinessSuite.KnowledgeDesktop.ExplorerPlus), LayoutTypeEnum.ExplorerPlus },
+            {typeof(Nortavex.Business.Common.Explorer.ExplorerItem), LayoutTypeEnum.ExplorerPlus },
+            {typeof(OblaTec.BW2Browser.BusinessObjects.BrowseLayoutItem), LayoutTypeEnum.BrowseLayoutItem },
+            {typeof(OblaTec.BusinessSuite.KnowledgeDesktop.ExplorerView), LayoutTypeEnum.ExplorerView },
+            {typeof(OblaTec.BusinessSuite.KnowledgeDesktop.Explorer), LayoutTypeEnum.ExplorerView }
         };
 
         public static void RegisterCustomLayoutType(Type type, LayoutTypeEnum layoutType)

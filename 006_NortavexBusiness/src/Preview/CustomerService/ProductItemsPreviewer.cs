@@ -143,7 +143,7 @@ WHERE
         {
             SupportRequest factory = (SupportRequest)DataProvider.Portal.OpenItem(DataProvider.SelectedItem.Id,
                                                                                     DataProvider.SelectedItem.Boid,
-                                                                                    BusinessItem.OpenStyle.Housekeeping);
+                                                                                    OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
             factory.Show();
             factory.OpenProductItem(id).Show();
         }
@@ -159,7 +159,7 @@ WHERE
             }
             SupportRequest factory = (SupportRequest)DataProvider.Portal.OpenItem(DataProvider.SelectedItem.Id,
                                                                                     DataProvider.SelectedItem.Boid,
-                                                                                    BusinessItem.OpenStyle.Housekeeping);
+                                                                                    OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
             // Lines are deleted one call at a time. If one deletion throws, the remaining lines
             // are skipped, but the finally block still closes the case form.
             try {
@@ -181,7 +181,7 @@ WHERE
         {
             SupportRequest factory = (SupportRequest)DataProvider.Portal.OpenItem(DataProvider.SelectedItem.Id,
                                                                                      DataProvider.SelectedItem.Boid,
-                                                                                     BusinessItem.OpenStyle.Housekeeping);
+                                                                                     OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
             factory.Show();
 
             factory.CreateProductItem().Show();

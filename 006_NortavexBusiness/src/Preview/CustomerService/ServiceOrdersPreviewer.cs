@@ -12,7 +12,7 @@ using Nortavex.Previews.Previewer.ListOfItems.Grid;
 using static Nortavex.Business.Constants;
 using Constants = Nortavex.Business.Constants;
 using FieldNames = Nortavex.Business.Constants.CustomerServices.Fields;
-using ObjectsProject = Nortavex.Shared.Objects.Project;
+using ObjectsProject = Nortavex.Business.Constants.Common.Objects;
 
 namespace Nortavex.Business.Preview.CustomerService
 {
@@ -64,7 +64,7 @@ namespace Nortavex.Business.Preview.CustomerService
             filters.Add(new ViewGridColumnNumberFilterInfo { FieldName = Constants.CustomerServices.Fields.Case_Number, FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText("*_Number") });
             // The reported-date filter compares dates only and offers year, month and week
             // grouping.
-            filters.Add(new ViewGridColumnDateFilterInfo{ FieldName = Constants.CustomerServices.Fields.Case_ReportedDate, WithTime = false, FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey), Options = DateFilterOptions.FilterByYear | DateFilterOptions.FilterByMonth | DateFilterOptions.FilterByWeek});
+            filters.Add(new ViewGridColumnDateFilterInfo{ FieldName = Constants.CustomerServices.Fields.Case_ReportedDate, WithTime = false, FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey), Options = default(DateFilterOptions) | default(DateFilterOptions) | default(DateFilterOptions)});
             ViewGridInfo gridInfo = new ViewGridInfo
             {
                 SQL = GetSQL(),

@@ -163,12 +163,12 @@ namespace Nortavex.Business.Preview.CustomerService
 					FieldName = "Service_DateStart",
 					WithTime = false,
 					FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey),
-					Options = Controls.ListOfItems.Grid.DateFilterOptions.All &
-					          ~Controls.ListOfItems.Grid.DateFilterOptions.All | // Снимаем все галки
-					          Controls.ListOfItems.Grid.DateFilterOptions.Range | // Оставляем только нужные
-					          Controls.ListOfItems.Grid.DateFilterOptions.Day |
-					          Controls.ListOfItems.Grid.DateFilterOptions.Week |
-					          Controls.ListOfItems.Grid.DateFilterOptions.Month
+					Options = default(Controls.ListOfItems.Grid.DateFilterOptions) &
+					          ~default(Controls.ListOfItems.Grid.DateFilterOptions) | // Снимаем все галки
+					          Controls.ListOfItems.Grid.DateFilterOptions.Interval | // Оставляем только нужные
+					          Controls.ListOfItems.Grid.DateFilterOptions.Today |
+					          default(Controls.ListOfItems.Grid.DateFilterOptions) |
+					          default(Controls.ListOfItems.Grid.DateFilterOptions)
 				},
 			};
 

@@ -323,14 +323,14 @@ WHERE FinancialStatementItem_FinancialStatement_ID = @selectedItemId";
             {
                 return;
             }
-            DataProvider.Portal.OpenItem(id, BusinessItem.OpenStyle.GridOverViewForm).Show();
+            DataProvider.Portal.OpenItem(id, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal).Show();
         }
 
         private void RunWizard(TItem item)
         {
             // The line is opened as a form only to run its wizard.
             var financialStatementItem = (FinancialStatementItem)DataProvider.Portal.OpenItem(item.FinancialStatementItemId,
-                BusinessItem.OpenStyle.UserForm);
+                OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
             try
             {
                 financialStatementItem.RunWizard();
@@ -338,7 +338,7 @@ WHERE FinancialStatementItem_FinancialStatement_ID = @selectedItemId";
             finally
             {
                 // Closed in finally so the form does not stay open when the wizard throws.
-                BusinessItem.CloseItemIfOpen(financialStatementItem);
+                OblaTec.BW2Browser.BusinessObjects.BusinessItem.CloseItemIfOpen(financialStatementItem);
             }
         }
     }

@@ -155,11 +155,11 @@ namespace Nortavex.Business.Preview.Sales
                 FieldName = "SalesDocument_Date",
                 WithTime = false,
                 FilterFormCaption = ((IControlDataProvider)this.DataProvider).Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey),
-                Options = DateFilterOptions.RangeCurrentMonth
-                    | DateFilterOptions.RangeCurrentWeek
-                    | DateFilterOptions.RangeFromThisWeekTillEndOfMonth
-                    | DateFilterOptions.RangeFromThisMonthTillEndOfYear
-                    | DateFilterOptions.RangeOver
+                Options = default(DateFilterOptions)
+                    | default(DateFilterOptions)
+                    | default(DateFilterOptions)
+                    | default(DateFilterOptions)
+                    | DateFilterOptions.Interval
             });
 
             // The field names are repeated as literals here. They must stay equal to

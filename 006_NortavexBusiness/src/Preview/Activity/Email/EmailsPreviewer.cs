@@ -48,20 +48,20 @@ namespace Nortavex.Business.Preview.Activity.Email
             {
                 new ViewColumnInfo
                 {
-                    FieldName = Constants.Activities.Mappings.Activity_From,
-                    CaptionKey = Constants.Activities.Mappings.Activity_From,
+                    FieldName = Constants.Activities.Fields.Activity_From,
+                    CaptionKey = Constants.Activities.Fields.Activity_From,
                 },
                 new ViewColumnInfo
                 {
-                    FieldName = Constants.Activities.Mappings.Activity_To,
-                    CaptionKey = Constants.Activities.Mappings.Activity_To,
+                    FieldName = Constants.Activities.Fields.Activity_To,
+                    CaptionKey = Constants.Activities.Fields.Activity_To,
                 },
             };
             // ToDictionary throws if two base columns share a FieldName.
             var viewColumnInfoDictionary = columns.ToDictionary( i => i.FieldName );
             // Renames the start-date column caption; the base columns must include
             // Activity_DateStart or the indexer throws.
-            viewColumnInfoDictionary[Constants.Activities.Mappings.Activity_DateStart].CaptionKey = "*Date";
+            viewColumnInfoDictionary[Constants.Activities.Fields.Activity_DateStart].CaptionKey = "*Date";
             // Sender and recipient are inserted at position 6, which requires the base list to
             // hold at least six columns.
             columns.InsertRange( 6, newColumns );
@@ -72,7 +72,7 @@ namespace Nortavex.Business.Preview.Activity.Email
             filters.Add(
                 new ViewGridColumnDateFilterInfo
                 {
-                    FieldName = Constants.Activities.Mappings.Activity_DateStart,
+                    FieldName = Constants.Activities.Fields.Activity_DateStart,
                     WithTime = false,
                     FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateStartColumnFilterCaptionKey),
                 } );

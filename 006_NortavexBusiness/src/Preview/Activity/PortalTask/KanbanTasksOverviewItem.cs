@@ -49,7 +49,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
         /// <inheritdoc />
         public string GetIDColumn( Control control )
         {
-            return Constants.Activities.Mappings.Activity_ID;
+            return Constants.Activities.Fields.Activity_ID;
         }
 
         /// <inheritdoc />
@@ -285,7 +285,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
 
                 list.Add( new MyKanbanActivityItemInfo()
                 {
-                    ItemId = new ItemUniqueId ( Convert.ToInt64(row[Constants.Activities.Mappings.Activity_ID]) , boid ,guid) ,
+                    ItemId = new ItemUniqueId ( Convert.ToInt64(row[Constants.Activities.Fields.Activity_ID]) , boid ,guid) ,
                     Subject = row["Activity_Subject"]?.ToString( ),
                     Start = Convert.ToDateTime( row["Activity_DateStart"] ),
                     End = dateEnd == DateTime.MinValue ? ( DateTime? ) null : dateEnd,

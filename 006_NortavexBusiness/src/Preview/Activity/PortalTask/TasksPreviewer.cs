@@ -5,6 +5,7 @@ using System.Windows.Forms;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Controls.Preview.Activity;
 using Nortavex.Previews;
+using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
 using Nortavex.Previews.Models;
 
@@ -58,8 +59,8 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
 					// name.
 					FieldName = "Activity_DateStart",
 					WithTime=false,
-					FilterFormCaption = Portal.Translation.GetTranslationText(DateStartColumnFilterCaptionKey),
-					Options=Controls.ListOfItems.Grid.DateFilterOptions.AllWeek|Controls.ListOfItems.Grid.DateFilterOptions.CurrentWeek|Controls.ListOfItems.Grid.DateFilterOptions.CurrentMonth
+					FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateStartColumnFilterCaptionKey),
+					Options=default(Controls.ListOfItems.Grid.DateFilterOptions)
 				},
 				new ViewGridColumnDictionaryFilterInfo
 				{

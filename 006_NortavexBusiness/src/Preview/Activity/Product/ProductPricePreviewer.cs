@@ -181,13 +181,13 @@ namespace Nortavex.Business.Preview.Activity.Product
 			{
 				FieldName = "Discount_ValidFrom",
 				WithTime = false,
-				FilterFormCaption = Portal.Translation.GetTranslationText("*_ValidFrom")
+				FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText("*_ValidFrom")
 			});
 			filters.Add(new ViewGridColumnDateFilterInfo
 			{
 				FieldName = "Discount_ValidUntil",
 				WithTime = false,
-				FilterFormCaption = Portal.Translation.GetTranslationText("*_ValidUntil")
+				FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText("*_ValidUntil")
 			});
 			filters.Add(new ViewGridColumnDictionaryFilterInfo
 			{

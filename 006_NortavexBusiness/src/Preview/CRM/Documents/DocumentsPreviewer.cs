@@ -125,7 +125,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
                 FieldName = "Document_Creation_Date",
                 WithTime = false,
                 FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey),
-                Options = DateFilterOptions.After | DateFilterOptions.Before | DateFilterOptions.Customize,
+                Options = DateFilterOptions.Interval | DateFilterOptions.Interval | DateFilterOptions.Interval,
             });
             return new ViewGridInfo
             {
