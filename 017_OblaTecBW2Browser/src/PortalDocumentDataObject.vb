@@ -11,7 +11,7 @@ Public Class PortalDocumentDataObject
     ''' </summary>
     Public Class SelectedItem
         Public FileName As String
-        Public FileSize As Integer
+        Public FileSize As Long
         Public PortalFileId As Long
         Public PortalFileBoid As Long
         Public WriteTime As Date

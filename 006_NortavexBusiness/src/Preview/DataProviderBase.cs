@@ -32,6 +32,11 @@ namespace Nortavex.Business.Preview
 		public OblaTec.BW2Browser.IUserSetting UserSettings => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).UserSettings;
 
 		public OblaTec.BW2Browser.Tools.Menus Menus => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).Menus;
+		public OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo ActionCallerInfo
+		{
+			get => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).ActionCallerInfo;
+			set => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).ActionCallerInfo = value;
+		}
 
 		private Nortavex.ObjectModel.ItemUniqueId selectedItem = Nortavex.ObjectModel.ItemUniqueId.Empty;
 		public Nortavex.ObjectModel.ItemUniqueId SelectedItem => selectedItem;

@@ -16,7 +16,7 @@ namespace Nortavex.Business.Common
         /// Whenever the split is unclear the whole normalised input is returned as the street with
         /// an empty number.
         /// </summary>
-        public static (string, string) SplitHouseNumber(string street)
+        public static (string StreetName, string HouseNumber) SplitHouseNumber(string street)
         {
             if (street == null)
             {

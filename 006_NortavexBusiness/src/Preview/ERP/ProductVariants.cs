@@ -30,7 +30,7 @@ namespace Nortavex.Business.Preview.ERP
             // never sees its key for other users.
             if (this.Portal.User.IsInRole(Constants.Security.Roles.ECommerce.Guid))
                 this.Menus.Add(MenuItemKey, MenuItemCaptionKey, MenuItemPictureId)
-                    .SetCustomData("RibbonProperties", "group=eshop;groupText=eShop");
+                    ["RibbonProperties"] = "group=eshop;groupText=eShop";
         }
 
         protected override void OnControlEvent(OblaTec.BW2Browser.Forms.Control sender, OblaTec.BW2Browser.Forms.ControlEventArg e)

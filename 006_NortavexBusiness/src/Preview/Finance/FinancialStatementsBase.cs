@@ -82,8 +82,8 @@ AND FinancialStatement_Status <> {(int)FinancialStatementStatus.Closed}";
             var unprocessed = Portal.GetTableNoCacheUpdate(legalSearchResultSQL)
                 .GetTableRows().Select(r => (
                     new ItemUniqueId(
-                        itemId: r.AsInt64("FinancialStatement_ID"),
-                        instanceId: r.AsInt64("FinancialStatement_BOID")),
+                        id: r.AsInt64("FinancialStatement_ID"),
+                        boid: r.AsInt64("FinancialStatement_BOID")),
                     r.AsString("FinancialStatement_MessageId")
                 ));
             // Each statement is matched separately and gets its own notification, headed with its

@@ -26,7 +26,7 @@ namespace Nortavex.Business.Preview.Sales
          // command.
          if (Portal.User.IsInRole(Constants.Security.Roles.ECommerce.Guid))
          {
-            Menus.Add(ImportFromEShop, "ImportFromWebShop", "LogProductsShop", string.Empty).SetProperty(MenuItem.PROPERTIES_KEY, "group=eshop;groupText=eShop");
+            Menus.Add(ImportFromEShop, "ImportFromWebShop", "LogProductsShop", string.Empty)[MenuItem.PROPERTIES_KEY] = "group=eshop;groupText=eShop";
          }
       }
 
@@ -63,7 +63,7 @@ namespace Nortavex.Business.Preview.Sales
             backgroundProcess.OnProgressChanged(e);
          };
 
-         EventHandler<OrderValidationEventArgs> onOrderValidation = (sender_p, e) =>
+         EventHandler<IEShopImport.OrderValidationEventArgs> onOrderValidation = (sender_p, e) =>
          {
             // Each difference is recorded before asking, so even a difference that leads to No
             // still shows up in the summary notice.
@@ -90,7 +90,7 @@ namespace Nortavex.Business.Preview.Sales
                }
             }
          };
-         EventHandler<OrderErrorEventArgs> onOrderError = (sender_p, e) =>
+         EventHandler<IEShopImport.OrderErrorEventArgs> onOrderError = (sender_p, e) =>
          {
             var message = new LocalizableMessage("ShopOrderErrorQuestion", "Import of sales document with key [{key}] has failed. Would you like to continue? Press [Yes] to continue and skip the document, [No] to stop the import. After skipping a valid shop order, you should manually create a sales document in Prime in order not to lose the order. If you stop the import, you will be able to analyze the data in the transaction details and retry importing the order. Details: [{message}]");
             message.SetString("key", e.Key);

@@ -679,7 +679,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
             List<string> guids = new List<string>();
             var group = Portal.ConfigurationInfo.BusinessObjectGroupInfos[Constants.DocumentManagement.Groups.Documents.Guid];
 
-            guids.AddRange(group.Members.Select(i => i.GUID));
+            guids.AddRange(group.Members().Select(i => i.GUID));
 
             // Only document types the current user may read are returned. The check is static,
             // with no item id.
@@ -807,7 +807,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
                 // Default settings.
                 settings = new DocumentExplorerUserSettingsInfo()
                 {
-                    ViewStyle = WinExplorerViewStylesEnum.LargeIcons
+                    ViewStyle = WinExplorerViewStylesEnum.Large
                 };
             });
 

@@ -18,6 +18,7 @@ using Nortavex.Previews.Previewer.ListOfItems.Grid;
 using Nortavex.Business;
 using Nortavex.BW2Client.Extensions;
 using ActionInfo = Nortavex.Previews.Models.ActionInfo;
+using DisplayFormatInfo = Nortavex.Previews.Models.DisplayFormatInfo;
 
 namespace Nortavex.Business.Preview.CRM.Documents
 {
