@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
-using System.Reflection;
-using System.Runtime.Serialization;
 using System.Runtime.Serialization.Formatters.Binary;
 using System.Threading.Tasks;
 using OblaTec.BW2Browser;
@@ -82,7 +80,8 @@ namespace Nortavex.Business.PortalAdministration
         }
 
         /// <summary>
-        /// The user's stored settings object, or a new one when none is stored or it can't be read.
+        /// The user's stored settings object, or a new one when none is stored or it can't be read
+        /// (stored and read as the base-data overview does).
         /// </summary>
         public TSettingsObject GetOverviewSettings<TSettingsObject>(string widgetSettingsKey)
             where TSettingsObject : new()
@@ -90,7 +89,7 @@ namespace Nortavex.Business.PortalAdministration
             var widgetSettings = new TSettingsObject();
             UserSettings.LoadUserSetting(widgetSettingsKey, stream =>
             {
-                var formatter = new BinaryFormatter { Binder = new SettingsTypeBinder(typeof(TSettingsObject)) };
+                var formatter = new BinaryFormatter { Binder = new PortalDevelopment.Configuration.BaseDataOverviewItem.SettingsTypeBinder(typeof(TSettingsObject)) };
                 stream.Seek(0, SeekOrigin.Begin);
                 widgetSettings = (TSettingsObject)formatter.Deserialize(stream);
             });
@@ -107,37 +106,6 @@ namespace Nortavex.Business.PortalAdministration
                 return;
             }
             UserSettings.SaveUserSetting(widgetSettingsKey, stream => new BinaryFormatter().Serialize(stream, widgetSettings));
-        }
-
-        /// <summary>
-        /// Reads only the settings type's own assembly and plain values.
-        /// </summary>
-        private sealed class SettingsTypeBinder : SerializationBinder
-        {
-            private readonly Assembly settingsAssembly;
-
-            public SettingsTypeBinder(Type settingsType)
-            {
-                settingsAssembly = settingsType.Assembly;
-            }
-
-            public override Type BindToType(string assemblyName, string typeName)
-            {
-                if (new AssemblyName(assemblyName).Name == settingsAssembly.GetName().Name)
-                {
-                    var ownType = settingsAssembly.GetType(typeName);
-                    if (ownType != null)
-                    {
-                        return ownType;
-                    }
-                }
-                var type = Type.GetType($"{typeName}, {assemblyName}");
-                if (type != null && (type.IsPrimitive || type.IsEnum || type == typeof(string) || type == typeof(decimal) || type == typeof(DateTime)))
-                {
-                    return type;
-                }
-                throw new SerializationException($"Type {typeName} is not allowed in user settings.");
-            }
         }
     }
 }

@@ -87,7 +87,7 @@ namespace Nortavex.Business.PortalDevelopment.Configuration
                 });
         }
 
-        private sealed class SettingsTypeBinder : SerializationBinder
+        internal sealed class SettingsTypeBinder : SerializationBinder
         {
             private readonly Type settingsType;
 
