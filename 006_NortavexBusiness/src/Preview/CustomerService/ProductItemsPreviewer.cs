@@ -11,11 +11,9 @@ using Nortavex.ObjectModel;
 using Nortavex.Previews.Models;
 using Nortavex.Previews.Previewer;
 using Nortavex.Previews.Previewer.ListOfItems.Grid;
-using static Nortavex.Shared.Capabilities.Constants;
-using static Nortavex.Shared.Capabilities.Constants.Sales;
-using Capabilities = Nortavex.Shared.Capabilities.Capabilities;
+using static Nortavex.Business.Constants;
+using static Nortavex.Business.Constants.Sales;
 using Constants = Nortavex.Business.Constants;
-using ObjectsProject = Nortavex.Shared.Objects.Project;
 
 namespace Nortavex.Business.Preview.CustomerService
 {
@@ -145,7 +143,7 @@ WHERE
         {
             SupportRequest factory = (SupportRequest)DataProvider.Portal.OpenItem(DataProvider.SelectedItem.Id,
                                                                                     DataProvider.SelectedItem.Boid,
-                                                                                    BusinessItem.OpenStyle.Housekeeping);
+                                                                                    OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
             factory.Show();
             factory.OpenProductItem(id).Show();
         }
@@ -161,7 +159,7 @@ WHERE
             }
             SupportRequest factory = (SupportRequest)DataProvider.Portal.OpenItem(DataProvider.SelectedItem.Id,
                                                                                     DataProvider.SelectedItem.Boid,
-                                                                                    BusinessItem.OpenStyle.Housekeeping);
+                                                                                    OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
             // Lines are deleted one call at a time. If one deletion throws, the remaining lines
             // are skipped, but the finally block still closes the case form.
             try {
@@ -183,7 +181,7 @@ WHERE
         {
             SupportRequest factory = (SupportRequest)DataProvider.Portal.OpenItem(DataProvider.SelectedItem.Id,
                                                                                      DataProvider.SelectedItem.Boid,
-                                                                                     BusinessItem.OpenStyle.Housekeeping);
+                                                                                     OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
             factory.Show();
 
             factory.CreateProductItem().Show();

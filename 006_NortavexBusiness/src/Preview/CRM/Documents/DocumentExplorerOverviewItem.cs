@@ -6,6 +6,7 @@ using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
+using OblaTec.BusinessSuite;
 using Application = OblaTec.BW2Browser.Application;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.BW2Client.Extensions.Grid;
@@ -678,7 +679,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
             List<string> guids = new List<string>();
             var group = Portal.ConfigurationInfo.BusinessObjectGroupInfos[Constants.DocumentManagement.Groups.Documents.Guid];
 
-            guids.AddRange(group.Members.Select(i => i.GUID));
+            guids.AddRange(group.Members().Select(i => i.GUID));
 
             // Only document types the current user may read are returned. The check is static,
             // with no item id.
@@ -806,7 +807,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
                 // Default settings.
                 settings = new DocumentExplorerUserSettingsInfo()
                 {
-                    ViewStyle = WinExplorerViewStylesEnum.LargeIcons
+                    ViewStyle = WinExplorerViewStylesEnum.Large
                 };
             });
 

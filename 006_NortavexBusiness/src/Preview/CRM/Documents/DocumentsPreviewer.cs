@@ -18,6 +18,7 @@ using Nortavex.Previews.Previewer.ListOfItems.Grid;
 using Nortavex.Business;
 using Nortavex.BW2Client.Extensions;
 using ActionInfo = Nortavex.Previews.Models.ActionInfo;
+using DisplayFormatInfo = Nortavex.Previews.Models.DisplayFormatInfo;
 
 namespace Nortavex.Business.Preview.CRM.Documents
 {
@@ -125,7 +126,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
                 FieldName = "Document_Creation_Date",
                 WithTime = false,
                 FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey),
-                Options = DateFilterOptions.After | DateFilterOptions.Before | DateFilterOptions.Customize,
+                Options = DateFilterOptions.Interval | DateFilterOptions.Interval | DateFilterOptions.Interval,
             });
             return new ViewGridInfo
             {
