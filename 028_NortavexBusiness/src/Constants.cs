@@ -380,7 +380,6 @@ namespace Nortavex.Business
                 public const string Activity_DateEnd = "Activity_DateEnd";
                 public const string Activity_AssignedTo_Personnel_ID = "Activity_AssignedTo_Personnel_ID";
                 public const string Activity_AssignedTo_Team_ID = "Activity_AssignedTo_Team_ID";
-                public const string Activity_From = "Activity_From";
                 public const string Activity_Project_ID = "Activity_Project_ID";
             }
 
