@@ -117,15 +117,15 @@ namespace Nortavex.Business.Sales.Contracts
             // The subtotal line is created and saved before the copied lines so that they can be
             // placed under it as their parent.
             BusinessItem subtotalLine = this.ConversionService.CreateSubtotalLine(
-                sbi,
-                tbi,
+                (OblaTec.BusinessSuite.Sales.Documents.DocumentBase)sbi,
+                (OblaTec.BusinessSuite.Sales.Documents.DocumentBase)tbi,
                 portal.Translation.GetFieldCaption("CollectiveInvoice.ContractSubtotalName", sbi.LanguageNumber.ToString("00")),
                 dbs);
             subtotalLine.SaveAndCloseToDBScript(dbs, false);
 
             base.CopyDocumentItems(sbi, tbi, quantityCorrections, lineRestrictions, dbs);
             // Discount lines are copied after the item lines, once the lines they apply to exist.
-            this.ConversionService.CopyDocumentDiscountLines(sbi, tbi, dbs);
+            this.ConversionService.CopyDocumentDiscountLines((OblaTec.BusinessSuite.Sales.Documents.DocumentBase)sbi, (OblaTec.BusinessSuite.Sales.Documents.DocumentBase)tbi, dbs);
         }
 
         protected override void OnItemCreated(
@@ -134,7 +134,7 @@ namespace Nortavex.Business.Sales.Contracts
             BusinessItem sourceLine, 
             BusinessItem targetLine)
         {
-            this.ConversionService.SetParentSubtotalLine(tbi, sbi, sourceLine, targetLine);
+            this.ConversionService.SetParentSubtotalLine((OblaTec.BusinessSuite.Sales.Documents.DocumentBase)tbi, (OblaTec.BusinessSuite.Sales.Documents.DocumentBase)sbi, sourceLine, targetLine);
 
             base.OnItemCreated(tbi, sbi, sourceLine, targetLine);
         }

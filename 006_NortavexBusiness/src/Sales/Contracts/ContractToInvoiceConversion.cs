@@ -67,6 +67,22 @@ AND Taxcode_Active <> 1";
             return base.CreateTargetDocument(sbi, targetDocumentBOGuid);
         }
 
+        protected override void AddDefaultHandlers()
+        {
+            base.AddDefaultHandlers();
+
+            this.AfterCreateDocumentDelegate += AfterDocumentCopy_ContractToInvoice;
+            this.AfterCopyItemsDelegate += AfterCopyItems_ContractToInvoice;
+        }
+
+        protected override void RemoveDefaultHandlers()
+        {
+            this.AfterCopyItemsDelegate -= AfterCopyItems_ContractToInvoice;
+            this.AfterCreateDocumentDelegate -= AfterDocumentCopy_ContractToInvoice;
+
+            base.RemoveDefaultHandlers();
+        }
+
         private void AfterDocumentCopy_ContractToInvoice(DocumentBase tbi, DocumentBase sbi)
         {
             IContractToInvoiceSourceDocument source = (IContractToInvoiceSourceDocument) sbi;

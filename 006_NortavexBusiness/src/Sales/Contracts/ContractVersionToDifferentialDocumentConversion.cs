@@ -88,9 +88,9 @@ namespace Nortavex.Business.Sales.Contracts
         /// The source lines and the quantity and line restrictions are ignored; every line comes
         /// from the difference tree, rooted at the document level with an empty parent.
         /// </summary>
-        protected override void CopyDocumentItems(DocumentBase sbi, DocumentBase tbi, Dictionary<long, decimal> quantityCorrections, List<long> lineRestrictions, DBScript dbs)
+        protected override void CopyDocumentItems(OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase sbi, OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase tbi, Dictionary<long, decimal> quantityCorrections, List<long> lineRestrictions, DBScript dbs)
         {
-            CreateItems(dbs, tbi, Difference, ItemUniqueId.Empty);
+            CreateItems(dbs, (DocumentBase)tbi, Difference, ItemUniqueId.Empty);
         }
 
         /// <summary>

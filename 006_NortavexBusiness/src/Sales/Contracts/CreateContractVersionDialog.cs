@@ -64,7 +64,7 @@ namespace Nortavex.Business.Sales.Contracts
                 UpdateTaxcodes = Properties["Runtime_UpdateTaxcodes"].ValueAsBoolean;
                 // Closing any other way leaves the properties at their previous values and the
                 // result not OK.
-                DialogResult = BW2DialogResult.DialogResultOk;
+                DialogResult = BW2DialogResult.OK;
             }
         }
     }

@@ -102,7 +102,7 @@ namespace Nortavex.Business.Sales.Contracts
             }
 
             // Period lengths are inclusive of both ends, hence the +1; 1–31 March is 31 days.
-            var priceComponentDurationInDays = Convert.ToInt32(invoiceForPeriod.Period.Length.TotalDays + 1);
+            var priceComponentDurationInDays = Convert.ToInt32(invoiceForPeriod.Period.TotalDuration.TotalDays + 1);
             var versionDurationInDaysUntilPeriodEnd = GetVersionDurationInDaysUntilPeriodEnd(invoiceForPeriod.Period, version);
             var difference = DocumentDifferenceCalculator.CreateDifference(version.VersionId, invoiceForPeriod.VersionId, priceComponentDurationInDays, versionDurationInDaysUntilPeriodEnd);
 
@@ -164,7 +164,7 @@ namespace Nortavex.Business.Sales.Contracts
                 throw new InvalidOperationException($"Previous version ends on [{previousVersion.EndDate:yyyy-MM-dd}] for version starting on [{version.StartDate:yyyy-MM-dd}]");
             }
 
-            var priceComponentDurationInDays = Convert.ToInt32(invoiceForPeriod.Period.Length.TotalDays + 1);
+            var priceComponentDurationInDays = Convert.ToInt32(invoiceForPeriod.Period.TotalDuration.TotalDays + 1);
             var versionDurationInDaysUntilPeriodEnd = GetVersionDurationInDaysUntilPeriodEnd(invoiceForPeriod.Period, version);
             var difference = DocumentDifferenceCalculator.CreateDifference(version.VersionId, previousVersion.VersionId, priceComponentDurationInDays, versionDurationInDaysUntilPeriodEnd);
             var result = new DebtorDocumentDifference

@@ -13,7 +13,6 @@ using OblaTec.BW2Browser.Tools;
 using Nortavex.Controls;
 using Nortavex.Controls.Scheduler;
 using Control = OblaTec.BW2Browser.Forms.Control;
-using ContractVersionConst = Nortavex.Business.Constants.Sales.Objects.ContractVersion;
 
 namespace Nortavex.Business.Sales.Contracts
 {
@@ -79,7 +78,7 @@ namespace Nortavex.Business.Sales.Contracts
         /// </summary>
         private void UpdateVersionDates(DBScript dbs, ContractVersionInfo versionDates)
         {
-            var version = (ContractVersion)Portal.OpenItem(versionDates.VersionId, ContractVersionConst.Id, BusinessItem.OpenStyle.Normal);
+            var version = (ContractVersion)Portal.OpenItem(versionDates.VersionId, Nortavex.Business.Constants.Sales.Objects.ContractVersion.Id, BusinessItem.OpenStyle.Normal);
 
             try
             {
@@ -94,7 +93,7 @@ namespace Nortavex.Business.Sales.Contracts
 
         protected virtual void CreateVersion(DBScript dbs, ContractVersionInfo version, ContractVersionInfo previousVersion, bool recalculatePrices, bool updateTaxcodes)
         {
-            var versionBase = Portal.CreateTypedItem<ContractVersion>(ContractVersionConst.Guid);
+            var versionBase = Portal.CreateTypedItem<ContractVersion>(Nortavex.Business.Constants.Sales.Objects.ContractVersion.Guid);
             
             try
             {
@@ -142,7 +141,7 @@ namespace Nortavex.Business.Sales.Contracts
 
             // A changed version can change the invoiced positions, so the cached count is reset
             // and the read-only state recomputed.
-            if (boi.ID == ContractVersionConst.Id)
+            if (boi.ID == Nortavex.Business.Constants.Sales.Objects.ContractVersion.Id)
             {
                 SetReadOnly();
 
@@ -160,7 +159,7 @@ namespace Nortavex.Business.Sales.Contracts
             base.OnServerEventItemCreated(ItemID, boi);
 
             // A newly created version may become the valid one, so a visible preview is refreshed.
-            if (boi.ID == ContractVersionConst.Id && Visible)
+            if (boi.ID == Nortavex.Business.Constants.Sales.Objects.ContractVersion.Id && Visible)
             {
                 Host.PreviewHost.GetForm.Invoke(new MethodInvoker(() => GeneratePreview()));
             }
@@ -480,7 +479,7 @@ AND SalesDocumentItem_BOID IN ({string.Join(",", Nortavex.Business.Constants.Sal
                 dbs.AddBeginTransaction();
                 dbs.AddCommitAllTransactionsOnExecute();
                 var info = Portal.CreateDeleteInfo(null);
-                info.DeleteItem(versionId, ContractVersionConst.Id);
+                info.DeleteItem(versionId, Nortavex.Business.Constants.Sales.Objects.ContractVersion.Id);
                 Portal.PerformDeleteInfo(info, dbs);
 
                 foreach (var versionUpdate in versionUpdates)
