@@ -835,6 +835,21 @@ namespace Nortavex.Business
             }
 
             /// <summary>
+            /// Control names of the sales target layouts (value = name, as the fields above; the
+            /// layouts are not in the tree).
+            /// </summary>
+            public static class Controls
+            {
+                public static class SalesTargets
+                {
+                    public const string TreeGridBudgetCalculation = "TreeGridBudgetCalculation";
+                    public const string TreeGridDetails = "TreeGridDetails";
+                    public const string ButtonDistributeAmount = "ButtonDistributeAmount";
+                    public const string ButtonCalcSum = "ButtonCalcSum";
+                }
+            }
+
+            /// <summary>
             /// Properties of sales documents and their items.
             /// </summary>
             public static class Properties
@@ -1417,6 +1432,17 @@ namespace Nortavex.Business
         /// <summary>
         /// Contains items releated to BusinessObjects within the Nortavex.Prime\Organization module.
         /// </summary>
+        /// <summary>
+        /// Company permission clusters, the role names 016's CurrentCompanySelectorCache checks.
+        /// </summary>
+        public static class Companies
+        {
+            public static class Clusters
+            {
+                public const string Sales = "Sales";
+            }
+        }
+
         public static class Organization
         {
             public static class Objects

@@ -295,7 +295,7 @@ namespace Nortavex.Business.ERP.SalesTargets
                 case Constants.Sales.Controls.SalesTargets.TreeGridBudgetCalculation :
                     switch ( e.Name )
                     {
-                        case TreeGrid.RefreshingData.EventName :
+                        case OblaTec.BW2Browser.Forms.Control.DataRefreshingEventName :
                             var args = (TreeGrid.RefreshingData) e;
                             Table t = args.Table;
                             // The table from the refresh event is filled in place by the

@@ -4,7 +4,6 @@ using OblaTec.BW2Browser.Controls;
 using OblaTec.BW2Browser.Forms;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BusinessSuite;
-using OblaTec.BusinessSuite.Dimensions;
 using OblaTec.BusinessSuite.Products;
 using Nortavex;
 using Nortavex.Business.ERP.SalesTargets;

@@ -119,12 +119,12 @@ namespace Nortavex.Business.ERP.SalesTargets
          
         protected override void OnControlEvent( Control sender, ControlEventArg e )
         {
-            if ( sender.Name == Constants.Sales.Controls.SalesTargets.ButtonDistributeAmount && e.Name == Button.Click.EventName )
+            if ( sender.Name == Constants.Sales.Controls.SalesTargets.ButtonDistributeAmount && e.Name == "Click" )
             {
                 CalculateMonthBudget();
             }
 
-            if ( sender.Name == Constants.Sales.Controls.SalesTargets.ButtonCalcSum && e.Name == Button.Click.EventName )
+            if ( sender.Name == Constants.Sales.Controls.SalesTargets.ButtonCalcSum && e.Name == "Click" )
             {
                 CalculateBudgetSum();
             }   

@@ -2,7 +2,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using Nortavex.Business.Finance.Processing.Commands;
-using ItemRelation = Nortavex.Business.Constants.Finance.Objects.FinancialStatementItemRelation;
 
 namespace Nortavex.Business.Finance.Processing.CommandHandlers
 {
@@ -16,7 +15,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
         public override void Handle(CreateTransactionRelationToCreditorDocumentCommand command, ProcessingContext context)
         {
-            var biRelation = Portal.CreateItem(ItemRelation.Guid);
+            var biRelation = Portal.CreateItem(Nortavex.Business.Constants.Finance.Objects.FinancialStatementItemRelation.Guid);
      
             biRelation.Properties["FinancialStatementItemRelation_FinancialStatementItem_ID"].ManagedValue = command.FinancialStatementItemId;
             // The document may be created earlier in the same batch; then it has only a guid and

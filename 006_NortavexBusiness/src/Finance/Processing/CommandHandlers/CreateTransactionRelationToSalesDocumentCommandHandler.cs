@@ -2,7 +2,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using Nortavex.Business.Finance.Processing.Commands;
-using ItemRelation = Nortavex.Business.Constants.Finance.Objects.FinancialStatementItemRelation;
 
 namespace Nortavex.Business.Finance.Processing.CommandHandlers
 {
@@ -15,7 +14,7 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
 
         public override void Handle(CreateTransactionRelationToDebtorDocumentCommand command, ProcessingContext context)
         {
-            var biRelation = Portal.CreateItem(ItemRelation.Guid);
+            var biRelation = Portal.CreateItem(Nortavex.Business.Constants.Finance.Objects.FinancialStatementItemRelation.Guid);
      
             biRelation.Properties["FinancialStatementItemRelation_FinancialStatementItem_ID"].ManagedValue = command.FinancialStatementItemId;
             // A document created earlier in the batch has only a guid and is written as a

@@ -9,7 +9,6 @@ using Nortavex.Diagnostics;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
 using Constants = Nortavex.Business.Constants;
-using FinancialStatementItemRelation = Nortavex.Business.Constants.Finance.Objects.FinancialStatementItemRelation;
 
 namespace Nortavex.Business.Finance.Processing.CommandHandlers
 {

@@ -7,7 +7,6 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 
    using Nortavex.ObjectModel;
 
-   using AggregationHelper = Nortavex.Business.Finance.Processing.ManualMatching.AggregationHelper;
 
    /// <summary>
    /// Kinds of builder menu entries in manual matching.
