@@ -424,7 +424,7 @@ AND Discount_ID IN ({string.Join(", ", ids)})";
 			if (validFromProperty.ValueAsDateTime < DateTime.Today)
 			{
 				string message = string.Format(GetCaptionByKey("InputMinValidationErrorMessage"), DateTime.Today.ToString("d"));
-				set_InvalidProperty(validFromProperty, message);
+				this[validFromProperty] = message;
 				throw new BusinessObjects.BW2InvalidDataException(validFromProperty, validFromProperty.FindControl(), null, message);
 			}
 

@@ -37,7 +37,7 @@ namespace Nortavex.Business.Finance.FixedAssets
 
             long statusDimensionId = 0;
             // Missing status and any status other than released are both rejected.
-            if (!e.TryGetValueAsInt64("FinancialDocument_Status_Dimension_ID", out statusDimensionId) || statusDimensionId != Nortavex.Business.Constants.Finance.Dimensions.FinancialDocumentStatusReleased.Id)
+            if (!e.TryGetValueAsInt64("FinancialDocument_Status_Dimension_ID", ref statusDimensionId) || statusDimensionId != Nortavex.Business.Constants.Finance.Dimensions.FinancialDocumentStatusReleased.Id)
                 return false;
 
             return true;
@@ -65,7 +65,7 @@ namespace Nortavex.Business.Finance.FixedAssets
         long GetFixedAssetId(ItemEventArgs e)
         {
             long fixedAssetId = 0;
-            if (e.TryGetValueAsInt64("FinancialDocument_MaintenanceObject_ID", out fixedAssetId))
+            if (e.TryGetValueAsInt64("FinancialDocument_MaintenanceObject_ID", ref fixedAssetId))
                 return fixedAssetId;
 
             if (e.ItemId.Boid == Constants.CustomerServices.Objects.MaintenanceObject.Id)
@@ -78,7 +78,7 @@ namespace Nortavex.Business.Finance.FixedAssets
         {
             var sl = ContainerFactory.GetItem<IDepreciationService>();
 
-            Dictionary<long, FixedAssetValuation> valuations = sl.GetFixedAssetValues(new[] { fixedAssetId });
+            IDictionary<long, FixedAssetValuation> valuations = sl.GetFixedAssetValues(new[] { fixedAssetId });
 
             FixedAssetValuation valuation;
 

@@ -81,7 +81,7 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
                     Status = GeneralLedgerValidationStepStatus.Error,
                     ShowDetails = () =>
                     {
-                        var bi = parentBI.CreateItem(NotTransferredFinancialDocuments.Guid);
+                        var bi = parentBI.CreateItem(Nortavex.Business.Constants.Finance.Objects.NotTransferredFinancialDocuments.Guid);
                         // The property names are spelled as the details item expects, and
                         // Runtime_CompanyID has no underscore before ID, unlike the wizard's own
                         // property.

@@ -135,7 +135,7 @@ AND ( FinancialAccount_Saldo_BC <> 0)"
             new AccountBalanceReportHelper(portal).CalculateGroupedSaldo(resultTable, AccountBalanceReportType.IncomeStatement);
 
             resultTable.Filters.Add(
-                resultTable.Columns[BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Report_Type].Index,
+                resultTable.Columns.get_Column(BusinessClasses.FinancialAccountTempStructureClass.PropertyNames.Report_Type).Index,
                 FilterOperator.equal,
                 AccountBalanceReportType.IncomeStatement);
             // Filter() applies the filter just added, so GetTableRows returns only the

@@ -43,14 +43,12 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
         protected override void OnCreate()
         {
             base.OnCreate();
-            Properties.Add(StartDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, isMofifiable: true);
-            Properties.Add(EndDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, isMofifiable: true);
-            var companyId = Properties.Add(CompanyIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tID,
-                isMofifiable: true);
+            Properties.Add(StartDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tDate);
+            Properties.Add(EndDateProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tDate);
+            var companyId = Properties.Add(CompanyIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tID);
             companyId.BrowseGUID = Company.Guid;
             companyId.UserValidationRuleSQL = "[{SQLTemplate.Company.WhereAllowROLE(ROLE=Financials)}]";
-            Properties.Add(ChartOfAccountIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tID,
-                    isMofifiable: true)
+            Properties.Add(ChartOfAccountIdProperty, BusinessProperty.BusinessPropertyDataTypeEnum.tID)
                 .BrowseGUID = Constants.Finance.Objects.ChartOfAccounts.Guid;
         }
 

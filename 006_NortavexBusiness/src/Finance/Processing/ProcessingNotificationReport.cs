@@ -68,7 +68,7 @@ namespace Nortavex.Business.Finance.Processing
 
 		private LocalizableMessage GetLocalizableMessage(FinancialStatementProcessingResult result)
 		{
-			var documentLink = new BusinessItemLink(result.StatementUniqueId);
+			var documentLink = new BusinessItemLink(result.StatementUniqueId, null);
 			var documentText = businessItemTextService.GetText(result.StatementUniqueId.Id, ItemCacheFormat.Long);
 
 			// The double braces escape the interpolation, so the literal placeholder
@@ -80,7 +80,7 @@ namespace Nortavex.Business.Finance.Processing
 		}
 		private LocalizableMessage GetLocalizableMessage(FinancialStatementItemProcessingResult result)
 		{
-			var documentLink = new BusinessItemLink(result.StatementItemUniqueId);
+			var documentLink = new BusinessItemLink(result.StatementItemUniqueId, null);
 			var counterpartyNameText = string.IsNullOrWhiteSpace(result.CounterpartyName) ? string.Empty : $"({result.CounterpartyName})";
 			// Amount is formatted with two decimals, e.g. 1234.5 becomes "1234.50"; the currency
 			// placeholder is resolved from TransactionCurrencyId.
@@ -125,7 +125,7 @@ namespace Nortavex.Business.Finance.Processing
 		}
 		private LocalizableMessage GetLocalizableMessage(Nortavex.Business.Finance.Processing.Commands.CreateFinancialStatementItemRelationToDocumentCommand command)
 		{
-			var linkUrl = new BusinessItemLink(command.DocumentId.UniqueId).Url;
+			var linkUrl = new BusinessItemLink(command.DocumentId.UniqueId, null).Url;
 			var docText = businessItemTextService.GetText(command.DocumentId.UniqueId.Id, ItemCacheFormat.Long);
 
 			var message = new LocalizableMessage(null, "Relation to [{type:medium}] <href=[{url}]>[{document}]</href>");
@@ -136,7 +136,7 @@ namespace Nortavex.Business.Finance.Processing
 		}
 		private LocalizableMessage GetLocalizableMessage(Commands.CreateDocumentCommand command)
 		{
-			var linkUrl = new BusinessItemLink(command.Document.UniqueId).Url;
+			var linkUrl = new BusinessItemLink(command.Document.UniqueId, null).Url;
 			var docText = businessItemTextService.GetText(command.Document.UniqueId.Id, ItemCacheFormat.Long);
 
 			var message = new LocalizableMessage(null, "Created [{type:medium}] <href=[{url}]>[{document}]</href>");

@@ -158,7 +158,7 @@ namespace Nortavex.Business.Job.Monitor
             {
                 Caption = new ColumnCaptionInfo { Text = this.Portal.Translation.GetTranslationText("Progress") },
                 FieldName = "Progress",
-                DisplayType = DisplayTypeEnum.ProgressBar
+                DisplayType = DisplayTypeEnum.Percentage
             });
 
             this.gridView.AddColumn(new AddColumnInfo
@@ -187,7 +187,7 @@ namespace Nortavex.Business.Job.Monitor
                 FieldName = "Message",
             });
 
-            this.gridView.SetMultiSelection(multiSelect: true);
+            this.gridView.SetMultiSelection(true);
 
             this.gridView.InitLocateFunc(r => this.LocateItem(r as JobViewItemInfo));
 
@@ -204,8 +204,8 @@ namespace Nortavex.Business.Job.Monitor
             }
 
             this.UserSettings.SaveUserSetting(
-                userSettingKey: GridViewSettingsKey,
-                saveAction: s => this.gridView.SaveLayoutToStream(s));
+                key: GridViewSettingsKey,
+                action: s => this.gridView.SaveLayoutToStream(s));
         }
 
         private void RestoreLayoutFromUserSettings()
@@ -216,10 +216,10 @@ namespace Nortavex.Business.Job.Monitor
             }
 
             this.UserSettings.LoadUserSetting(
-                userSettingKey: GridViewSettingsKey,
-                setupAction: s => this.gridView.TryRestoreLayoutFromStream(s),
-                getStreamFromStringFunc: v => v.GetStream(),
-                clearAction: null);
+                key: GridViewSettingsKey,
+                action: s => this.gridView.TryRestoreLayoutFromStream(s),
+                getStream: v => v.GetStream(),
+                keyNotExistsFunc: null);
         }
 
         private async Task RefreshData()

@@ -8,7 +8,7 @@ using System.Linq;
 using static Nortavex.Business.Constants.Sales.Objects;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Diagnostics.Extensions;
-using BaseConstants = Nortavex.Business;
+using BaseConstants = Nortavex.Business.Constants;
 
 namespace Nortavex.Business.Job.SalesPurchase
 {

@@ -383,7 +383,7 @@ namespace Nortavex.Business.Sales.Rental
 			get
 			{
 				bool res = false;
-				if(Portal.Cache.TryGetItemBoolean(RentTypeId, "[{Dimension_CustomBit01}]", out res))
+				if(Portal.Cache.TryGetItemBoolean(RentTypeId, "[{Dimension_CustomBit01}]", ref res))
 				{
 					return res;
 				}
@@ -929,7 +929,7 @@ WHERE Account_ID = {0}",
 
 				foreach(var timePickerName in timePickerNames)
 				{
-					var timePicker = Host[timePickerName] as NeoTimePicker;
+					var timePicker = Host[timePickerName] as OblaTec.BW2Browser.Forms.Control;
 
 					if(timePicker != null)
 					{
@@ -1337,7 +1337,7 @@ WHERE RentalDocument_ID = {0}",
 
 			if(string.Equals(RentTypeStrategyName, "PerDayInvoicingStrategy"))
 			{
-				return new PerDayInvoicingStrategy(timeService)
+				return new PerDayInvoicingStrategy(timeService, null)
 				{
 					RentalInterval = InvoicingInterval,
 					TransportToLocation = new AdditionalCosts(TransportToLocationQuantity, TransportToLocationFlatRate),
@@ -1349,7 +1349,7 @@ WHERE RentalDocument_ID = {0}",
 			}
 			else if(string.Equals(RentTypeStrategyName, "PerOperationHourInvoicingStrategy"))
 			{
-				return new PerOperationHourInvoicingStrategy(timeService)
+				return new PerOperationHourInvoicingStrategy(timeService, null)
 				{
 					MinimumHoursPerDay = MinQuantityPerDay,
 					ReportedHours = quantity,

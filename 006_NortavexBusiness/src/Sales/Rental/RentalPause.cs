@@ -50,7 +50,7 @@ namespace Nortavex.Business.Sales.Rental
                 throw new InvalidOperationException("Rental note should be saved before rental pauses can be changed");
 
             if (rentalNote.RentalStatusId != RentalStatusInRent.Id)
-                throw new LocalizableException(nameof(Res.RentalPauseCanBeUpdatedForRentalNotesInRent));
+                throw new LocalizableException("RentalPauseCanBeUpdatedForRentalNotesInRent");
 
             // An open end is compared against the rent-in date. A start equal to the end is
             // rejected, e.g. 10:00 to 10:00.

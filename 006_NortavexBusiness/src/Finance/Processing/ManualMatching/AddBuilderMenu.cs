@@ -37,7 +37,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
         {
             // The caption is translated at construction, so CaptionKey holds finished text, not a
             // key.
-            LocalizableMessage captionMessage = new LocalizableMessage( messageKey: "FinancialMatchingWizard.Action.Create.NewDocument", defaultText: "Create [{newDocumentType}]" );
+            LocalizableMessage captionMessage = new LocalizableMessage( translationKey: "FinancialMatchingWizard.Action.Create.NewDocument", text: "Create [{newDocumentType}]" );
             captionMessage.SetTranslation( textPropertyName: "newDocumentType", documentKey: newDocumentTypeTranslationKey );
             return new AddBuilderMenu( menuKey, LocalizableMessageTranslator.Translate(captionMessage), pictureKey, AddBuilderMenuType.CreateDocument );
         }

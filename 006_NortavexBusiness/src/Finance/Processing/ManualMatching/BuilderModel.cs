@@ -77,7 +77,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 					case CreateDebtorPaymentBuilder b: return GetLocalizableMessage( builder: b );
 					case CreateCreditorRefundBuilder b: return GetLocalizableMessage( builder: b );
 					case CreateSingleFinancialDocumentBuilder b: return GetLocalizableMessage( builder: b );
-					default: return new LocalizableMessage( defaultText: this.Builder.GetType().Name, messageKey: this.Builder.GetType().Name );
+					default: return new LocalizableMessage( text: this.Builder.GetType().Name, translationKey: this.Builder.GetType().Name );
 				}
 			}
 		}
