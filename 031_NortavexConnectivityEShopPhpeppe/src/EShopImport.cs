@@ -4,6 +4,8 @@ using System.IO;
 using System.Linq;
 using System.Xml.Linq;
 using Nortavex.Connectivity.EShop.PhpepperShop.Mapping;
+using Nortavex.Connectivity.EShop.PhpepperShop.Settings;
+using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop;
@@ -34,7 +36,7 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
         int totalCount = 0;
         int importOfNewCustomerCount = 0;
         int importOfExistingCustomerCount = 0;
-        DataExchangeRecord readerState = DataExchangeRecord.Create(m_Portal, ConnectorId, DataExchangeDirection.Import);
+        DataExchangeRecord readerState = DataExchangeRecord.Create(m_Portal, ConnectorId, (int)ShopObjectType.Customers);
         using (var reader = CreateShopCustomerReader(readerState))
         {
             // The handler captures count and totalCount, so the reader's own progress messages
@@ -89,7 +91,7 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
         int count = 0;
         int totalCount = 0;
         int importOfNewOrderCount = 0;
-        DataExchangeRecord readerState = DataExchangeRecord.Create(m_Portal, ConnectorId, DataExchangeDirection.ShopToPrime);
+        DataExchangeRecord readerState = DataExchangeRecord.Create(m_Portal, ConnectorId, (int)ShopObjectType.Orders);
         using (var reader = CreateShopSalesDocumentReader(readerState))
         {
             reader.OnProgressChanged += delegate(object sender, ProgressEventArgs e)
@@ -322,7 +324,7 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
         }
         var biAccount = accountId == 0
                             ? m_Portal.CreateItem("ac83260e-4585-4df0-bc37-8c90649a4e27", false)
-                            : m_Portal.OpenItem(accountId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.kOpenForDirectEdit);
+                            : m_Portal.OpenItem(accountId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite);
         var accountUniqueId = new ItemUniqueId();
         try
         {
@@ -360,7 +362,7 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
 
         var biAccountContact = contactId == 0
                                    ? m_Portal.CreateItem("131c25cc-2c4b-4f8a-8783-551db4613042", false)
-                                   : m_Portal.OpenItem(contactId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.kOpenForDirectEdit);
+                                   : m_Portal.OpenItem(contactId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenForWrite);
 
         var contactUniqueId = new ItemUniqueId(biAccountContact.ID, biAccountContact.BusinessObject.ID, biAccountContact.GUID);
         try
@@ -446,7 +448,7 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
         var accountUniqueId = new ItemUniqueId(biAccount.ID, biAccount.BusinessObject.ID, biAccount.GUID);
 
         // In OnlyNew mode only accounts not yet in the database (ID 0) are checked.
-        if (Settings.CheckDuplicateAccounts == Settings.CheckDuplicateAccountsMode.OnlyNew
+        if (Settings.CheckDuplicateAccounts == CheckDuplicateAccountsMode.OnlyNew
             && biAccount.ID != 0)
         {
             ts.Verbose("Skipping dublicated customers check for an existing account");
@@ -460,7 +462,7 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
             return accountUniqueId;
         }
 
-        if (Settings.CheckDuplicateAccounts != Settings.CheckDuplicateAccountsMode.Off)
+        if (Settings.CheckDuplicateAccounts != CheckDuplicateAccountsMode.Off)
         {
             ts.Verbose("Checking duplicate customers...");
             var model = new Business.CRM.Accounts.VerificationAccountModel
@@ -526,7 +528,7 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
         {
             // For localizable errors the translated message is what is logged and shown to the
             // user.
-            if (ShouldSkipSalesDocumentOnError(key, ex.LocalizableMessage.Translate())) return ItemImportResult.Skipped;
+            if (ShouldSkipSalesDocumentOnError(key, OblaTec.BW2Browser.LocalizableMessageTranslator.Translate(ex.LocalizableMessage))) return ItemImportResult.Skipped;
             throw;
         }
         catch (Exception ex)
@@ -721,7 +723,7 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
         // matches how the document total is rounded.
         totalImportAmount = Business.CurrencyCalculatorFactory.Instance.RoundSalesAmount(totalImportAmount, Settings.Currency.Id).Value;
 
-        var biSalesDocument = m_Portal.OpenItem(salesDocumentId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.kOpenRefresh);
+        var biSalesDocument = m_Portal.OpenItem(salesDocumentId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
         try
         {
             var amountTotal = biSalesDocument.Properties["SalesDocument_AmountTotal"].ValueAsDecimal;
