@@ -476,6 +476,15 @@ Partial Public Class Cache
             Return res
         End If
     End Function
+    ''' <summary>
+    ''' The cached ids of the business object or group with the GUID (the callers name them by GUID).
+    ''' </summary>
+    Public Function GetCachedIDs(ByVal BOGUID As String) As Int64()
+        If m_Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(BOGUID) Then
+            Return GetCachedIDs(m_Portal.ConfigurationInfo.BusinessObjectGroupInfos(BOGUID).ID)
+        End If
+        Return GetCachedIDs(m_Portal.GetItemIDbyGUID(BOGUID))
+    End Function
     <System.Diagnostics.DebuggerStepThrough()> Public Function GetCacheFieldIndex(ByVal BOID As Int64, ByVal FieldName As String) As Int32
         Dim bi As BusinessObjectInfo
         Dim fi() As BusinessObjectInfo.CachedPropertyInfo

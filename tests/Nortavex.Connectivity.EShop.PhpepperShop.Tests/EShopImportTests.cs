@@ -1,0 +1,231 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Security;
+using System.Text;
+using System.Xml.Linq;
+using Nortavex.Business;
+using Nortavex.Business.CRM.Accounts;
+using Nortavex.Connectivity.EShop.PhpepperShop.Connection;
+using Nortavex.Connectivity.EShop.PhpepperShop.Mapping;
+using Nortavex.Connectivity.EShop.PhpepperShop.Settings;
+using Nortavex.ObjectModel;
+using OblaTec.BusinessSuite;
+using Xunit;
+
+namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
+{
+	/// <summary>
+	/// Importing the shop's orders as sales documents and its customers as accounts, on a portal set up as a
+	/// login leaves it. Writing a document through the portal's business objects needs the portal's
+	/// configured objects, which the test portal lacks, so that step reports to the test.
+	/// </summary>
+	public class EShopImportTests
+	{
+		private const string Order =
+			"<BESTELLUNG><BESTELLUNGS_ID>{0}</BESTELLUNGS_ID><KUNDE><KUNDEN_NR>K7</KUNDEN_NR></KUNDE>" +
+			"<RECHNUNGSBETRAG>{1}</RECHNUNGSBETRAG><WAEHRUNG_RUNDUNGSFAKTOR>{2}</WAEHRUNG_RUNDUNGSFAKTOR><ARTIKELLISTE/></BESTELLUNG>";
+
+		/// <summary>The shop: files in its exchange folder; a data request writes the answer file.</summary>
+		private sealed class Shop : IShopFileClient, IShopCommandClient
+		{
+			public readonly Dictionary<string, byte[]> Files = new Dictionary<string, byte[]>();
+			public readonly List<string> Requests = new List<string>();
+			public string OrdersFile;
+
+			public void Connect(string url, string user, SecureString securePassword) { }
+			public void UploadFile(string path, byte[] data) => Files[path] = data;
+			public bool CheckFileExists(string path) => Files.ContainsKey(path);
+			public void DownloadFile(string path, Stream stream) => stream.Write(Files[path], 0, Files[path].Length);
+			public void DeleteFile(string path) => Files.Remove(path);
+			public IEnumerable<FtpDirectoryItem> ListDirectory(string path) => throw new NotSupportedException();
+			public void Dispose() { }
+
+			public void ExecuteShopCommand(string url)
+			{
+				Requests.Add(url);
+				if (url.Contains("do=get_bestellungen"))
+					Files["shop/Admin/caller/cli_datenaustausch/get_bestellungen_out.xml"] = Encoding.UTF8.GetBytes(OrdersFile);
+			}
+		}
+
+		private sealed class Currencies : ICurrencyLoader
+		{
+			public IEnumerable<Currency> LoadCurrencies() => new[] { new Currency(1, "CHF", 1, 2, 0.01m, 0.05m, 0.01m, 0.01m) };
+			public long GetBaseCurrencyId() => 1;
+			public IDictionary<long, long> LoadCompanyCurrencies() => new Dictionary<long, long>();
+			public ExchangeRate LoadRate(long currencyId, long companyId, DateTime date) => default(ExchangeRate);
+			public IEnumerable<ExchangeRate> LoadRates(long currencyId, long companyId, DateTime from, DateTime to) => new ExchangeRate[0];
+			public event EventHandler<ExchangeRateModifiedEventArgs> ExchangeRateModified { add { } remove { } }
+		}
+
+		private sealed class Matches : IMatchFinder
+		{
+			public int Asked;
+			public IEnumerable<ItemUniqueId> FindAccountMatch(VerificationAccountModel model)
+			{
+				Asked++;
+				return new[] { new ItemUniqueId(90, 7, "existing") };
+			}
+			public IEnumerable<ItemUniqueId> FindContactMatch(VerificationContactModel model) => null;
+		}
+
+		/// <summary>The import of connector 3, configured as EShopBase.Initialize leaves it.</summary>
+		private class Import : EShopImport
+		{
+			public readonly List<string> Written = new List<string>();
+			public readonly Shop Shop = new Shop();
+			public Exception WriteError;
+
+			public Import(CheckDuplicateAccountsMode mode = CheckDuplicateAccountsMode.Always) : base(3)
+			{
+				ContainerFactory.RegisterInstance<ICurrencyCalculator>(c => CurrencyCalculator.CreateTestInstance(new Currencies()));
+				typeof(EShopBase).GetProperty("Settings", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+					.SetValue(this, new ConnectorSettings { SalesDocumentBoid = 21, CheckDuplicateAccounts = mode });
+				m_MappingRepository = new MappingRepository(Settings);
+				m_MappingRepository.Parse(
+					"<Connector><Mappings>" +
+					Key("IndividualAccount", "KUNDEN_NR", "Account_ShopKey") + Key("Contact", "KUNDEN_NR", "AccountContact_ShopKey") +
+					Key("SalesDocument", "BESTELLUNGS_ID", "SalesDocument_ShopKey") + "<Mapping name='SalesDocumentItem'/>" +
+					"</Mappings></Connector>", false);
+				m_Connector = new EShopConnectorHelper(Shop, Shop);
+			}
+
+			private static string Key(string mapping, string shopKey, string primeKey) =>
+				$"<Mapping name='{mapping}'><Conversion name='Key'><InArgument name='shopKey'>{shopKey}</InArgument>" +
+				$"<OutArgument name='primeKey'>{primeKey}</OutArgument></Conversion></Mapping>";
+
+			protected override long CreateSalesDocument(XElement orderElement, IShopData orderData, Mapping.ExecutionContext context)
+			{
+				if (WriteError != null)
+					throw WriteError;
+				Written.Add(orderData["BESTELLUNGS_ID"] + "/" + orderData["KUNDEN_NR"]);
+				return 60 + Written.Count;
+			}
+
+			protected override void ValidateSalesDocument(long salesDocumentId, XElement orderElement)
+			{
+				Written.Add("checked " + salesDocumentId);
+			}
+
+			public string ImportOrder(string id) => ImportSalesDocument(XElement.Parse(string.Format(Order, id, "12.50", "0.05"))).ToString();
+
+			public void Validate(string total, string rounding) => base.ValidateSalesDocument(61, XElement.Parse(string.Format(Order, "1", total, rounding)));
+
+			public ItemUniqueId CheckDuplicates(OblaTec.BW2Browser.BusinessObjects.BusinessItem account) => CheckDuplicatedCustomers(account, Matches);
+
+			public readonly Matches Matches = new Matches();
+		}
+
+		private static void Begin()
+		{
+			LoggedInPortal.Begin("terpAccounts.Account_ShopKey", "terpAccountsContacts.AccountContact_ShopKey", "terpSalesDocuments2.SalesDocument_ShopKey");
+			// The connector's open exchange record for orders, with no data yet.
+			LoggedInPortal.Rows("FROM terpShopDataExchange", "ShopDataExchange_ID, ShopDataExchange_State, ShopDataExchange_EShopConnector_ID, ShopDataExchange_ObjectType, ShopDataExchange_Data, " +
+				"ShopDataExchange_DataExchangeDate, ShopDataExchange_OriginalDataDate", 7L, 0L, 3L, 1L, new byte[0], DateTime.Today, DateTime.Today);
+			// The languages' business object, whose cached items give a message's language.
+			LoggedInPortal.Known("0c4ab787-2c1e-4a17-a708-9af64a2cb712", 8);
+			// The document statuses as the portal knows them (the resolver ignores deleted documents).
+			var id = 9L;
+			foreach (var status in typeof(OblaTec.BusinessSuite.SalesPurchaseBase.DocumentEditStatus.GUID).GetFields())
+				LoggedInPortal.Known((string)status.GetValue(null), id++);
+		}
+
+		[Fact]
+		public void Orders_fetched_from_the_shop_become_sales_documents_unless_their_key_is_known()
+		{
+			Begin();
+			// Order 100 was imported before.
+			LoggedInPortal.Rows("SalesDocument_ShopKey = 'PepperEShop_100'", "SalesDocument_ID, SalesDocument_Edit_Status_Dimension_ID", 55L, 1L);
+			var import = new Import();
+			import.Shop.OrdersFile = "<SHOP><BESTELLUNGEN>" + string.Format(Order, 100, "1", "0.05") + string.Format(Order, 101, "1", "0.05") + "</BESTELLUNGEN></SHOP>";
+			CompletedEventArgs completed = null;
+			import.OnCompleted += (s, e) => completed = e;
+
+			import.ImportOrders();
+
+			Assert.Equal(new[] { "shop/Admin/caller/caller_aufruf.php?do=get_bestellungen&" }, import.Shop.Requests.ToArray());
+			// The new order is written with the customer number copied in, then checked under its new id.
+			Assert.Equal(new[] { "101/K7", "checked 61" }, import.Written.ToArray());
+			Assert.Equal((2, 1), (completed.TotalCount, completed.SkippedCount));
+			// The answer file is taken off the shop once it is kept in the exchange record.
+			Assert.Empty(import.Shop.Files);
+			Assert.Contains(LoggedInPortal.Statements, s => s.StartsWith("SQL UPDATE terpShopDataExchange SET ShopDataExchange_Data"));
+		}
+
+		[Fact]
+		public void A_failing_order_is_skipped_only_when_the_error_handler_says_so()
+		{
+			Begin();
+			var import = new Import();
+			var error = new LocalizableException((string)null, "No price for [{Product}]");
+			error.LocalizableMessage.SetString("Product", "A1");
+			import.WriteError = error;
+
+			Assert.Same(error, Assert.Throws<LocalizableException>(() => import.ImportOrder("101")));
+
+			IEShopImport.OrderErrorEventArgs seen = null;
+			import.OnOrderError += (s, e) => { seen = e; e.Skip = true; };
+			Assert.Equal("Skipped", import.ImportOrder("101"));
+			Assert.Equal(("PepperEShop_101", "No price for [A1]"), (seen.Key, seen.Message));
+		}
+
+		[Fact]
+		public void The_shop_total_is_checked_only_with_the_currency_rounding_of_the_connector()
+		{
+			Begin();
+			var import = new Import();
+			Assert.Contains("Cannot convert [12.5O] to decimal for [RECHNUNGSBETRAG]", Assert.Throws<ArgumentException>(() => import.Validate("12.5O", "0.05")).Message);
+			Assert.Contains("Expected: 0.0500, actual 0.0100", Assert.Throws<ArgumentException>(() => import.Validate("12.50", "0.01")).Message);
+		}
+
+		private static readonly object[] Address =
+		{
+			"Account_LastName", "Meier", "Account_AddressLine1", "", "Account_PostalCode", "3000", "Account_Street", "Gasse",
+			"Account_HouseNumber", "1", "Account_City", "Bern", "Account_Phone1", ""
+		};
+
+		[Fact]
+		public void Duplicate_accounts_are_looked_for_as_the_connector_setting_says()
+		{
+			Begin();
+			LoggedInPortal.SetField(OblaTec.BW2Browser.Application.CurrentInstance, "m_interactive", true);
+			var existing = LoggedInPortal.OpenedItem(7, 40, Address);
+			var created = LoggedInPortal.OpenedItem(7, 0, Address);
+
+			var off = new Import(CheckDuplicateAccountsMode.Off);
+			off.OnDuplicatedAccount += (s, e) => e.SelectedId = e.ExistingIds.First();
+			Assert.Equal(0L, off.CheckDuplicates(created).Id);
+
+			var onlyNew = new Import(CheckDuplicateAccountsMode.OnlyNew);
+			onlyNew.OnDuplicatedAccount += (s, e) => e.SelectedId = e.ExistingIds.First();
+			Assert.Equal(40L, onlyNew.CheckDuplicates(existing).Id);
+			Assert.Equal(90L, onlyNew.CheckDuplicates(created).Id);
+
+			var always = new Import();
+			always.OnDuplicatedAccount += (s, e) => e.Cancel = true;
+			// The user keeps the imported account.
+			Assert.Equal(40L, always.CheckDuplicates(existing).Id);
+			Assert.Equal((0, 1, 1), (off.Matches.Asked, onlyNew.Matches.Asked, always.Matches.Asked));
+		}
+
+		private sealed class CustomImport : EShopsImport, ICustomEShopImport
+		{
+		}
+
+		[Fact]
+		public void Startup_serves_the_shops_import_unless_a_custom_import_is_registered()
+		{
+			Begin();
+			// The connectors' business object; no connector is active.
+			LoggedInPortal.Known("a73a2d87-61ff-4886-a785-3a0fbb248ebd", 30);
+			new Startup().Init();
+			Assert.IsType<EShopsImport>(ContainerFactory.GetItem<IEShopImport>());
+			Assert.Contains(LoggedInPortal.Statements, s => s.Contains("WHERE ExternalConnector_Active = 1 AND ExternalConnector_BOID = 30"));
+
+			ContainerFactory.Register<CustomImport, ICustomEShopImport>();
+			Assert.IsType<CustomImport>(ContainerFactory.GetItem<IEShopImport>());
+		}
+	}
+}
