@@ -257,6 +257,12 @@ namespace Nortavex.CPortalIntegration
     {
         [Newtonsoft.Json.JsonProperty("securityDimensionId", Required = Newtonsoft.Json.Required.DisallowNull, NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore)]
         public System.Guid SecurityDimensionId { get; set; }
+
+        [Newtonsoft.Json.JsonProperty("userIds", Required = Newtonsoft.Json.Required.Default, NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore)]
+        public System.Collections.Generic.ICollection<long> UserIds { get; set; } = new System.Collections.Generic.List<long>();
+
+        [Newtonsoft.Json.JsonProperty("teamIds", Required = Newtonsoft.Json.Required.Default, NullValueHandling = Newtonsoft.Json.NullValueHandling.Ignore)]
+        public System.Collections.Generic.ICollection<long> TeamIds { get; set; } = new System.Collections.Generic.List<long>();
     }
 
     public partial class GetDocumentTagsQuery

@@ -22,7 +22,7 @@ namespace Nortavex.Business.Common
             var businessItemLink = GetBusinessItemLink(itemUniqueId);
             // The HTML clipboard format needs a full document, so the link fragment is wrapped in
             // html and body tags before conversion.
-            var htmlFormat = ClipboardFormatHtmlHelper.GetHtmlClipboardFormat("<html><body>" + businessItemLink.Html + "</body></html>");
+            var htmlFormat = DevExpress.Office.Utils.ClipboardFormatHtmlHelper.GetHtmlClipboardFormat("<html><body>" + businessItemLink.Html + "</body></html>");
 
             // Text, HTML and RTF are all placed on the clipboard so the target application can
             // pick the richest format it accepts.

@@ -172,7 +172,7 @@ namespace Nortavex.Business.Common
         /// </summary>
         private bool TryGetEmailAddressFromEmailAccount(ItemUniqueId uniqueId, long itemDefaultEmailAccountId, out string email)
         {
-            var emailAccountIds = portal.Cache.GetCachedIDs(EmailAccount.Id).Where(emailAccountId =>
+            var emailAccountIds = portal.Cache.GetCachedIDs(Constants.Activities.Objects.EmailAccount.Id).Where(emailAccountId =>
                 portal.Cache.GetItemID(emailAccountId, "[{EmailAccount_Item_ID}]") == uniqueId.Id).ToList();
 
             long selectedEmailAccountId = 0;

@@ -6,14 +6,16 @@ Namespace Recurrences
     ''' <summary>
     ''' Block dates: the original dates of a recurrence whose occurrence was moved or deleted, so
     ''' the calendar does not show the recurrence on them. They are rows of the table with the
-    ''' prefix BlockDate_ (BlockDate_Date, the recurrence in BlockDate_Recurrence_ID). The tree
-    ''' names neither the table nor the recurrence column; the table is looked up by its prefix in
-    ''' the configuration, and without it the queries return no rows.
+    ''' prefix BlockDate_ (BlockDate_Date, the recurrence in BlockDate_Recurrence_ID, the stored
+    ''' occurrence in BlockDate_Activity_ID). The tree names neither the table nor these two
+    ''' columns; the table is looked up by its prefix in the configuration, and without it the
+    ''' queries return no rows and nothing is written.
     ''' </summary>
     Public Class RecurrenceBlockDatesService
         Private Const TablePrefix As String = "BlockDate_"
         Private Const RecurrenceColumn As String = "BlockDate_Recurrence_ID"
         Private Const DateColumn As String = "BlockDate_Date"
+        Private Const ActivityColumn As String = "BlockDate_Activity_ID"
         Private ReadOnly m_Portal As Portal
 
         Public Sub New(portal As Portal)
@@ -63,6 +65,55 @@ Namespace Recurrences
                 dates.Add(blockDates.GetValueAsDateTime(i, 1).Date)
             Next
             Return result
+        End Function
+        ''' <summary>
+        ''' The blocked dates (without time) of one recurrence from the start of the interval up to
+        ''' the end of its last day.
+        ''' </summary>
+        Public Function LoadBlockDates(interval As Nortavex.DateTimeInterval, recurrenceId As Long) As HashSet(Of Date)
+            Dim sql As String = GetQuery(interval.Start, interval.End, "Recurrence_ID", " AND " & RecurrenceColumn & " = " & recurrenceId)
+            Dim dates As HashSet(Of Date) = Nothing
+            If LoadBlockedDates(m_Portal.GetTable(sql)).TryGetValue(recurrenceId, dates) Then Return dates
+            Return New HashSet(Of Date)
+        End Function
+
+        ''' <summary>
+        ''' Blocks the original date of an occurrence in its recurrence, so the pattern no longer
+        ''' generates it; the row belongs to the stored occurrence. Items saved in the same script
+        ''' (ID 0) are named through their GUIDs. The occurrence's new start and end are not kept:
+        ''' the table has no column for them.
+        ''' </summary>
+        Public Sub BlockDate(dbs As OblaTec.BW2Browser.Database.DBScript, originalStartDate As Date, recurrenceId As Nortavex.ObjectModel.ItemUniqueId, occurrenceId As Nortavex.ObjectModel.ItemUniqueId, startDate As Date, endDate As Date)
+            Dim table As String = BlockDatesTable()
+            If table Is Nothing Then Return
+            dbs.AddSQL("INSERT INTO " & table & " (" & RecurrenceColumn & ", " & ActivityColumn & ", " & DateColumn & ") VALUES (" &
+                       IdOrResolver(dbs, recurrenceId) & ", " & IdOrResolver(dbs, occurrenceId) & ", @1)", originalStartDate)
+        End Sub
+
+        ''' <summary>Deletes the block date that a stored occurrence (appointment) holds.</summary>
+        Public Sub DeleteAppointmentBlockDate(dbs As OblaTec.BW2Browser.Database.DBScript, appointmentId As Long)
+            Dim table As String = BlockDatesTable()
+            If table Is Nothing Then Return
+            dbs.AddSQL("DELETE FROM " & table & " WHERE " & ActivityColumn & " = @1", appointmentId)
+        End Sub
+
+        ''' <summary>Deletes the block dates of a recurrence after the day its series ends (none when it has no end).</summary>
+        Public Sub DeletetBlockDatesAfterEndDate(dbs As OblaTec.BW2Browser.Database.DBScript, recurrenceId As Long)
+            Dim table As String = BlockDatesTable()
+            If table Is Nothing Then Return
+            dbs.AddSQL("DELETE FROM " & table & " WHERE " & RecurrenceColumn & " = @1 AND EXISTS (SELECT 1 FROM terpRecurrences WHERE Recurrence_ID = " & RecurrenceColumn &
+                       " AND Recurrence_NoEndDate = 0 AND CAST(" & DateColumn & " AS DATE) > CAST(Recurrence_DateEnd AS DATE))", recurrenceId)
+        End Sub
+
+        Private Function BlockDatesTable() As String
+            Dim table As String = m_Portal.ConfigurationInfo.GetTableFromPrefix(TablePrefix)
+            If String.IsNullOrEmpty(table) Then Return Nothing
+            Return table
+        End Function
+
+        Private Shared Function IdOrResolver(dbs As OblaTec.BW2Browser.Database.DBScript, id As Nortavex.ObjectModel.ItemUniqueId) As String
+            If id.Id <> 0 Then Return id.Id.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            Return OblaTec.BW2Browser.BusinessObjects.ResolveID.FromGuid(dbs, id.Guid)
         End Function
     End Class
 End Namespace

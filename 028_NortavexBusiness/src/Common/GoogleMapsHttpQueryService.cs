@@ -19,7 +19,7 @@ namespace Nortavex.Business.Common
             this.portal = portal;
         }
 
-        public string GetGoogleMapsHttpQueryString(BusinessItem bi, string[] properties)
+        public string GetGoogleMapsHttpQueryString(BusinessItem bi, params string[] properties)
         {
             var addressPageUrl = "http://maps.google.com/maps?q=";
             var queryString = GetQueryString(bi, properties);

@@ -14,7 +14,7 @@ namespace Nortavex.Controls.Scheduler
     /// <summary>
     /// Vista per la scelta di start e ritardo
     /// </summary>
-    interface IStartDelayView : IModalView<StartDelayViewModelLayout, StartDelayViewModelItem, StartDelayViewModel> { }
+    public interface IStartDelayView : IModalView<StartDelayViewModelLayout, StartDelayViewModelItem, StartDelayViewModel> { }
 
     /// <summary>
     /// Dialog for choosing a start date/time plus an integer delay; it edits Model.Item through

@@ -303,7 +303,7 @@ namespace Nortavex.Business.CRM.Activity
 		{
 			if (sharedactions.MenuItem.get_KeyExists(StringConstants.MenuKeys.RemoveFromCalendarAction))
 			{
-				var menuItem = sharedactions.MenuItem[StringConstants.MenuKeys.RemoveFromCalendarAction];
+				var menuItem = sharedactions.MenuItem.get_Item(StringConstants.MenuKeys.RemoveFromCalendarAction);
 				string iCalUid = null;
 
 				var calendarMail = sharedactions.CallingObject as CalendarEmail;

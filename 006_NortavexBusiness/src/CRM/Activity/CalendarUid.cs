@@ -13,7 +13,7 @@ namespace Nortavex.Business.CRM.Activity
 		public long MasterAppointmentId { get; }
 		public long AttendeeAppointmentId { get; }
 
-		public CalendarUid(string portalGuid, long masterAppointmentId, long attendeeAppointmentId)
+		public CalendarUid(string portalGuid, long masterAppointmentId, long attendeeAppointmentId = Constants.Missing.Int64ZeroValue)
 		{
 			// When only the attendee id is given it is used as the master id, and the attendee id
 			// is kept only when it differs from the master.

@@ -65,7 +65,7 @@ namespace Nortavex.Business.CRM.Activity
             get
             {
                 // A zero id means no assignee and gives ItemUniqueId.Empty.
-                var assigneeBoid = Properties[nameof(Activity_AssignedTo_Personnel_ID)].ValueAsInt64;
+                var assigneeBoid = Properties["Activity_AssignedTo_Personnel_ID"].ValueAsInt64;
                 if (assigneeBoid == 0)
                 {
                     return ItemUniqueId.Empty;
@@ -665,7 +665,7 @@ namespace Nortavex.Business.CRM.Activity
                 var newEmail = portal.CreateItem(Constants.Activities.Objects.Email.Guid);
                 // A single space gives the new email a subject that is not empty, so it can be
                 // saved before any attachments exist.
-                newEmail.Properties[nameof(Activity_Subject)].Value = " ";
+                newEmail.Properties["Activity_Subject"].Value = " ";
 
                 // The new email and all its attachments are written in one transaction, so a
                 // failure part way leaves no half-forwarded email.
@@ -807,7 +807,7 @@ namespace Nortavex.Business.CRM.Activity
                     SetReadOnly();
                 }
                 
-                if (sender.Name.Equals(nameof(Activity3_DeliverAsPrivate)))
+                if (sender.Name.Equals("Activity3_DeliverAsPrivate"))
                 {
                     if (sender.ValueAsBoolean)
                     {
@@ -828,7 +828,7 @@ namespace Nortavex.Business.CRM.Activity
                     SetReadOnly();
                 }
 
-                if (sender.Name.Equals(nameof(Activity_From)))
+                if (sender.Name.Equals("Activity_From"))
                 {
                     SetShouldSignBySenderEmail();
                     // Changing the sender resets encryption to the account default, but only if
@@ -882,7 +882,7 @@ namespace Nortavex.Business.CRM.Activity
         {
             var answer = Ask<IInteractive>(
                 YesNoResult.No,
-                yesNoQuestionKey: "EmailPublicKeyImport");
+                message: "EmailPublicKeyImport");
             if (answer == YesNoResult.No)
             {
                 return;
@@ -905,7 +905,7 @@ namespace Nortavex.Business.CRM.Activity
 
                 var answerMore = Ask<IInteractive>(
                     YesNoResult.No,
-                    yesNoQuestionKey: askMoreText);
+                    message: askMoreText);
                 if (answerMore != YesNoResult.Yes)
                 {
                     return;
@@ -1003,7 +1003,7 @@ namespace Nortavex.Business.CRM.Activity
 
             // The privacy dimension cannot be edited while a sendable email is encrypted, so the
             // privacy that encryption requires cannot be removed by hand.
-            Properties[nameof(Activity_Private_Dimension_ID)].ReadOnly
+            Properties["Activity_Private_Dimension_ID"].ReadOnly
                 = ShouldEncrypt && IsSendableStatus;
         }
 

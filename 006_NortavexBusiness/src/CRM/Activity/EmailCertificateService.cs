@@ -48,7 +48,8 @@ namespace Nortavex.Business.CRM.Activity
                     Objects.EmailCertificate.Guid,
                     email.Trim().ToLowerInvariant(),
                     "[{EmailCertificate_Email}]",
-                    null)
+                    null,
+                    true)
                 .Any();
         }
 

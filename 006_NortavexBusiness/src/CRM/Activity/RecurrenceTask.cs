@@ -1,3 +1,4 @@
+using OblaTec.BusinessSuite.Recurrences;
 using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
@@ -63,6 +64,38 @@ namespace Nortavex.Business.CRM.Activity
 			// Single throws unless the pattern yields exactly one occurrence on that date,
 			// including when the date is blocked and none is produced.
 			return CreateOccurrenceItems(date, date).Single();
+		}
+
+		/// <summary>
+		/// The stored task generated for that day (by its start date), or null when there is none.
+		/// </summary>
+		public BusinessItem OpenOccurrenceItem(DateTime date)
+		{
+			var sql = $@"SELECT Activity_ID, Activity_BOID
+FROM terpActivities
+WHERE Activity_Recurrence_ID = {ID} AND CAST(Activity_DateStart AS date) = {BusinessProperty.GetTimeStamp(date.Date)}";
+			var task = Portal.GetTable(sql).GetTableRows().Select(r => new ItemUniqueId(r.AsInt64("Activity_ID"), r.AsInt64("Activity_BOID"))).FirstOrDefault();
+			return task.IsEmpty ? null : OpenTypedItem<BusinessItem>(task.Id, task.Boid);
+		}
+
+		/// <summary>
+		/// Deletes the stored task of that day; false when there is none or its delete is refused.
+		/// </summary>
+		public bool DeleteOccurrenceItem(DateTime date)
+		{
+			var task = OpenOccurrenceItem(date);
+			if (task == null)
+			{
+				return false;
+			}
+			try
+			{
+				return task.Delete();
+			}
+			finally
+			{
+				BusinessItem.CloseItemIfOpen(task);
+			}
 		}
 
 		public IReadOnlyList<BusinessItem> CreateOccurrenceItems(DateTime startDate, DateTime endDate)

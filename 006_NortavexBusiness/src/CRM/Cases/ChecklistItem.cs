@@ -8,7 +8,7 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Tools;
 using static Nortavex.Business.Constants;
 using Nortavex.BW2Client.Extensions;
-using BusinessSuiteCase = OblaTec.BusinessSuite.Cases.Case;
+using BusinessSuiteCase = OblaTec.BusinessSuite.Cases.CaseBase;
 using SupportRequestCase = OblaTec.BusinessSuite.Cases.SupportRequest;
 
 namespace Nortavex.Business.CRM.Cases

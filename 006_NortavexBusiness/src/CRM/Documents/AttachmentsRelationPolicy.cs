@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using OblaTec.BW2Browser;
 using static Nortavex.Business.Constants.Activities.Objects;
-using Nortavex.Business.Constants.Activities.Objects.PredefinedIDs;
 using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.CRM.Documents
@@ -43,7 +42,7 @@ WHERE DocumentLink_Document_ID = {ownerId}
 
             // Only links to e-mails produce relations; every other owner type returns an empty
             // list.
-            if (relatedItemBoId == Email.Id)
+            if (relatedItemBoId == Constants.Activities.Objects.Email.Id)
             {
                 return new EmailAttachmentsRelationPolicy(portal)
                     .GetRelation(ownerId);

@@ -8,7 +8,6 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BusinessSuite.Documents;
 using Nortavex.CPortalIntegration;
 using Nortavex.Diagnostics.Extensions;
-using BusinessItemFactory = Nortavex.BW2Client.Extensions.BusinessItemFactory;
 
 namespace Nortavex.Business.CRM.Documents
 {

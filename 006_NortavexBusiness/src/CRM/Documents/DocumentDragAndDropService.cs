@@ -39,7 +39,7 @@ namespace Nortavex.Business.CRM.Documents
             }
 
             var documentService = ContainerFactory.GetItem<IDocumentService>();
-            var documentDataObject = (OblaTec.BW2Browser.Controls.PortalDocumentDataObject)e["PortalDocumentDataObject"];
+            var documentDataObject = (OblaTec.BW2Browser.PortalDocumentDataObject)e["PortalDocumentDataObject"];
 
             if (documentDataObject != null)
             {

@@ -693,7 +693,7 @@ namespace Nortavex.Business.Common.Explorer
                     var link = GetBusinessItemLink(folder);
                     // The HTML clipboard format needs its own header, which the helper adds around
                     // the markup.
-                    var htmlClipboardFormat = Nortavex.Controls.ClipboardFormatHtmlHelper.GetHtmlClipboardFormat($"<html><body>{link.Html}</body></html>");
+                    var htmlClipboardFormat = DevExpress.Office.Utils.ClipboardFormatHtmlHelper.GetHtmlClipboardFormat($"<html><body>{link.Html}</body></html>");
                     // Text, HTML and RTF are all set so each paste target can take the richest
                     // format it supports.
                     var dataObject = new System.Windows.Forms.DataObject();

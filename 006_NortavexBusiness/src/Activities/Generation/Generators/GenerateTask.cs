@@ -11,7 +11,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
 	/// <summary>
 	/// Tasks need nothing beyond the shared task and phone-call generation.
 	/// </summary>
-	public class GenerateTask : GenerateTaskPhoneCallActivity<TaskGenerationState, Task, TaskTemplate>
+	public class GenerateTask : GenerateTaskPhoneCallActivity<TaskGenerationState, ActivityBase, TaskTemplate>
     {
 
     }

@@ -360,8 +360,8 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             }
 
             var timeIntervalValueProvider = ContainerFactory.GetItem<ITimeIntervalValueProvider>();
-            this.Properties["Activity_PreProcessingMinutes"].AddMinutesToListItems(timeIntervalValueProvider.PreProcesingMinutes.ToArray());
-            this.Properties["Activity_PostProcessingMinutes"].AddMinutesToListItems(timeIntervalValueProvider.PostProcesingMinutes.ToArray());
+            DateTimeFunctions.AddMinutesToListItems(this.Properties["Activity_PreProcessingMinutes"], timeIntervalValueProvider.PreProcesingMinutes.ToArray());
+            DateTimeFunctions.AddMinutesToListItems(this.Properties["Activity_PostProcessingMinutes"], timeIntervalValueProvider.PostProcesingMinutes.ToArray());
 
             attendees = new AppointmentAttendeeCollection(this);
             resources = new AppointmentResourceCollection(this);
@@ -374,9 +374,9 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             // only; the two change flags are saved so that an attendee or resource edit alone
             // still makes the item dirty.
             recurrencePatternTypeProperty.MustNotSave = false;
-            this.Properties.Add(PatternDescriptionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, debugOnly: true).MustNotSave = true;
-            this.Properties.Add(AttendeesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, debugOnly: true).MustNotSave = false;
-            this.Properties.Add(ResourcesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, debugOnly: true).MustNotSave = false;
+            this.Properties.Add(PatternDescriptionPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString).MustNotSave = true;
+            this.Properties.Add(AttendeesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean).MustNotSave = false;
+            this.Properties.Add(ResourcesChangedPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean).MustNotSave = false;
             this.Menus.Add(ShowRecurrenceMenuKey, ShowRecurrenceMenuKey, "clbappointmentrecurring", "");
             this.appointmentBookingSource = new AppointmentBookingSource(this);
             // The booking fields are added as read-only display values; OnLayout fills them and
@@ -610,7 +610,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 
         private void LoadAvailableTimes()
         {
-            this.listAvailableTimes.List.Clear();
+            this.listAvailableTimes.abf.Clear();
             this.listAvailableTimes.Refresh();
             var employeeIds = this.attendees.AllEmployeeIds;
             if (!employeeIds.Any())
@@ -630,7 +630,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 
                 try
                 {
-                    var availableTimes = this.listAvailableTimes.List;
+                    var availableTimes = this.listAvailableTimes.abf;
                     availableTimes.Clear();
 
                     var firstThreeResults = t.Result;
@@ -1257,7 +1257,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                         EmailPurpose.NewEmail,
                         null,
                         this.AssigneeUniqueId).
-                        GetReplySender(this.Properties["CalendarActivity_InvitationEmail"].ValueAsString.SplitEmailAddresses());
+                        GetReplySender(EMailIntegration.SplitEmailAddresses(this.Properties["CalendarActivity_InvitationEmail"].ValueAsString));
 
                     var attendee = new AppointmentAttendee(
                         this.UniqueId,

@@ -22,6 +22,22 @@ namespace Nortavex.Business.CRM.Activity.Appointments
         }
 
         /// <summary>
+        /// The UID by the kind of item the attendee stands on: a series attendee's own, an
+        /// occurrence's that of its series attendee, a single appointment's own.
+        /// </summary>
+        public string GetAttendeeICalUId(AppointmentAttendee attendee)
+        {
+            AssertAttendeeNotEmpty(attendee);
+            if (attendee.UniqueId.Boid == Constants.Activities.Objects.AppointmentRecurrence.Id)
+            {
+                return this.GetRecurrenceAttendeeICalUId(attendee);
+            }
+            return this.GetRecurrenceAttendee(attendee).UniqueId.Id != Constants.Missing.Int64ZeroValue
+                ? this.GetOccurrenceAttendeeICalUId(attendee)
+                : this.GetSingleAppointmentAttendeeICalUId(attendee);
+        }
+
+        /// <summary>
         /// An occurrence takes the UID of its series attendee rather than its own, so every
         /// occurrence of one series attendee shares the same UID.
         /// </summary>

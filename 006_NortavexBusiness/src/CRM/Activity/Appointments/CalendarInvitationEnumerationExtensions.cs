@@ -84,7 +84,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
         /// <summary>
         /// Ids that match no known dimension, 0 included, are read as NeedsAction.
         /// </summary>
-        public static CalendarInvitationParticipantStatus ParseParticipantStatus(long statusId)
+        public static CalendarInvitationParticipantStatus ParseParticipantStatus(this long statusId)
         {
             if (statusId == Constants.Activities.Dimensions.AppointmentInvitationStatusAccepted.Id)
                 return CalendarInvitationParticipantStatus.Accepted;

@@ -1,3 +1,4 @@
+using OblaTec.BusinessSuite.Recurrences;
 using System;
 using System.Collections.Generic;
 using System.Linq;

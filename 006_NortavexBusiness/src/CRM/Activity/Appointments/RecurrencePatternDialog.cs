@@ -231,7 +231,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             // Only an end earlier than StartDate is refused. An end equal to the start passes.
             if (val < StartDate)
             {
-                property.FindControl()?.BalloonBox(Portal.Translation.GetFieldCurrentCaption(nameof(FieldResources.ValidationRuleForEndDate)), "", "msgbox2");
+                property.FindControl()?.BalloonBox(Portal.Translation.GetFieldCurrentCaption("ValidationRuleForEndDate"), "", "msgbox2");
                 return false;
             }
             return true;

@@ -119,7 +119,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                 // changes are offered on this item's menu.
                 sharedactions.MenuItem["BW2@AddPropertyChangeActions"] = false;
 
-                MenuItem target = sharedactions.MenuItem["propertychange"];
+                MenuItem target = sharedactions.MenuItem.get_Item("propertychange");
                 sharedactions.AddPropertyChangeActions(target, ItemID, boi, new PropertyChangeActionInfo[]
                 {
                         new PropertyChangeActionInfo("Activity_ShowTimeAs_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, false)

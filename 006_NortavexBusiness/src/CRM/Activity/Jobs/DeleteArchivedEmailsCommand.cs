@@ -14,6 +14,7 @@ using Nortavex.BW2Client.Extensions;
 using static Nortavex.Business.Constants;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Utils;
+using Nortavex.ObjectModel;
 
 namespace Nortavex.Business.CRM.Activity.Jobs
 {

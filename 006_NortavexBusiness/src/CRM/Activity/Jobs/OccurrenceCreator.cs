@@ -7,6 +7,7 @@ using OblaTec.BW2Global;
 using static Nortavex.Business.Constants;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
+using Nortavex.Business.Recurrence;
 
 namespace Nortavex.Business.CRM.Activity.Jobs
 {
@@ -36,7 +37,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             var recurrenceItem = portal.OpenTypedItem<RecurrenceBase>(recurrenceUniqueId.Id, recurrenceUniqueId.Boid);
             try
             {
-                var items = recurrenceItem.CreateOccurrenceItems(interval.Start, interval.End);
+                var items = ((IRecurrenceItem<BusinessItem>)recurrenceItem).CreateOccurrenceItems(interval.Start, interval.End);
 
                 // Read tracking is decided once from the first item and applied to all items; with
                 // no items or no assignee nothing is marked as read.

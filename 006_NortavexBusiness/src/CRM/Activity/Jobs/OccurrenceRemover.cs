@@ -1,3 +1,4 @@
+using OblaTec.BusinessSuite.Recurrences;
 using System.Diagnostics;
 using System.Linq;
 using Nortavex.Business.Recurrence;

@@ -252,7 +252,7 @@ namespace Nortavex.Business.CRM.Projects.Campaigns
                         else
                         {
                             long[] selectedTargetIds = ((TreeGrid)sender).GetSelectedIDs();
-                            if (selectedTargetIds.Any() && Ask("deleteitem") == YesNoResult.Yes)
+                            if (selectedTargetIds.Any() && Ask(YesNoResult.No, "deleteitem") == YesNoResult.Yes)
                             {
                                 // Deletion is deferred through BeginInvoke so that it runs after
                                 // the current grid event has finished and the confirmation dialog

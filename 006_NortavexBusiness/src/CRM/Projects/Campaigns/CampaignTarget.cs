@@ -719,7 +719,7 @@ VALUES ({(targetId.Id == 0 ? ResolveID.GetResolverString(dbs, targetId.Guid) : t
                     this.Properties["CampaignTarget_AccountContact_ID"].ValueAsInt64
                     );
 
-                OpenItem(itemUniqueId.Id, itemUniqueId.Boid, OpenStyle.Show).Show();
+                OpenItem(itemUniqueId.Id, itemUniqueId.Boid, OpenStyle.Normal).Show();
             }
             finally
             {
@@ -848,7 +848,7 @@ WHERE CampaignTarget_ID IN ({String.Join(", ", ids)})";
             this.suppressSubscriptionEvents = true;
         }
 
-        public void Deactivate(bool forceEndSubscription)
+        public void Deactivate(bool forceEndSubscription = false)
         {
             this.Properties["CampaignTarget_Active"].Value = false;
 

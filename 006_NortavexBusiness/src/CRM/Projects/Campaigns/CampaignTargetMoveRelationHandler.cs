@@ -3,6 +3,7 @@ using System.Linq;
 
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Database;
+using OblaTec.BW2Browser.BusinessObjects;
 
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Common;

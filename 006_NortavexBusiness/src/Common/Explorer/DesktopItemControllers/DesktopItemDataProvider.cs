@@ -13,7 +13,6 @@ using Nortavex.Controls.Explorer.DesktopItemViews.ServiceManagement;
 using Nortavex.ObjectModel;
 using Nortavex.Previews;
 using Nortavex.Utils;
-using static Nortavex.Controls.Explorer.DesktopItemViews.OpportunitiesSummaryView.OpportunitySummaryWidgetPresenter;
 
 namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
 {

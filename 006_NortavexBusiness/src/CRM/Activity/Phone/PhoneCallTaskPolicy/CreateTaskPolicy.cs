@@ -43,11 +43,11 @@ namespace Nortavex.Business.CRM.Activity.Phone.PhoneCallTaskPolicy
 						telephoneCall.Properties["Activity_AccountContact_ID"].Value = infoAccount.ItemId;
 						telephoneCall.Properties["Activity_Account_ID"].Value = infoAccount.ContactAccountId;
 					}
-					else if (infoAccount.CallerInfoType == ResolveCallerInfo.InfoType.Personnel)
+					else if (infoAccount.CallerInfoType == ResolveCallerInfo.InfoType.Personel)
 					{
 						telephoneCall.Properties["Activity_Personnel_ID"].Value = infoAccount.ItemId;
 					}
-					else if (infoAccount.CallerInfoType == ResolveCallerInfo.InfoType.PersonnelContact)
+					else if (infoAccount.CallerInfoType == ResolveCallerInfo.InfoType.PersonelContact)
 					{
 						telephoneCall.Properties["Activity_PersonnelContact_ID"].Value = infoAccount.ItemId;
 					}
