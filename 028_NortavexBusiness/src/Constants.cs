@@ -1267,6 +1267,18 @@ namespace Nortavex.Business
         /// </summary>
         public static class CustomerServices
         {
+            /// <summary>Property names (value = the property's name).</summary>
+            public static class PropertyNames
+            {
+                public static class MaintenanceObject
+                {
+                    public static class Input
+                    {
+                        public const string InvestmentAmountCC = "MaintenanceObject_Input_InvestmentAmountCC";
+                    }
+                }
+            }
+
             /// <summary>
             /// Property names of customer service objects, as the tables name their columns.
             /// </summary>
@@ -1459,6 +1471,15 @@ namespace Nortavex.Business
         /// </summary>
         public static class DocumentManagement
         {
+            /// <summary>Grids of the forms by control name.</summary>
+            public static class Grids
+            {
+                public static class Documents
+                {
+                    public const string Name = "TGDocuments";
+                }
+            }
+
             public static class Objects
             {
                 // GUID as DocumentBase creates a document version with it.

@@ -85,19 +85,19 @@ namespace Nortavex.Business.Common
             var inDesignMode = keyInfos.Length == 4;
             var relatedItemIds = actionMenuItem.ActionCallerInfo.RelatedItemIDRange;
             // The report-type segment picks the invocation: data reports check each record,
-            // portrait passes the selection, and landscape runs without ids.
+            // selection reports pass the selection, and SQL reports run without ids.
             switch (GetReportOrientation(id))
             {
-                case ReportOrientation.Data:
+                case ReportOrientation.Dataset:
                     InvokeDatasetReport(reportGuid, boi, itemId, relatedItemIds, inDesignMode);
                     break;
-                case ReportOrientation.Portrait:
+                case ReportOrientation.Selection:
                     CheckPermissionAndInvokeReport(reportGuid, boi, itemId, inDesignMode, relatedItemIds, relatedItemIds);
                     // Cancel stops the multi-item caller, so the report runs once for the whole
                     // selection rather than once per record.
                     actionMenuItem.ActionCallerInfo.MultiActionAnswer = OblaTec.BW2Browser.Forms.MessageBoxButton.Cancel;
                     break;
-                case ReportOrientation.Landscape:
+                case ReportOrientation.SQL:
                     CheckPermissionAndInvokeReport(reportGuid, boi, itemId, inDesignMode, null, null);
                     actionMenuItem.ActionCallerInfo.MultiActionAnswer = OblaTec.BW2Browser.Forms.MessageBoxButton.Cancel;
                     break;

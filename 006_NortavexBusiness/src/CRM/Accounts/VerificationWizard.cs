@@ -122,11 +122,11 @@ namespace Nortavex.Business.CRM.Accounts
         {
             base.OnLayout();
             // With null or no ids the grid keeps its own query. For example, ids 5 and 7 give
-            // "<field> IN (5, 7)", with each id rendered by CDBStr.
+            // "<field> IN ('5', '7')", each id rendered by CDBStr.
             if (this.candidateIds != null && this.candidateIds.Count() > 0)
             {
                 var grid = (TreeGrid)this.Host[this.GridName];
-                var ids = string.Join(", ", this.candidateIds.Select(id => id.CDBStr()));
+                var ids = string.Join(", ", this.candidateIds.Select(id => BW2GlobalModule.CDBStr(id.Id)));
                 grid.SQLRestriction = this.SqlFieldName + " IN (" + ids + ")";
             }
         }

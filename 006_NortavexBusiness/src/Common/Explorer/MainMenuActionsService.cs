@@ -17,7 +17,6 @@ using Nortavex.Controls.Explorer;
 using Nortavex.ObjectModel;
 using Nortavex.Utils;
 using Nortavex.BW2Client.Extensions;
-using SearchController = Nortavex.Business.Common.Controllers.SearchController;
 
 namespace Nortavex.Business.Common.Explorer
 {

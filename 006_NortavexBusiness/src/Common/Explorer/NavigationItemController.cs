@@ -207,7 +207,7 @@ namespace Nortavex.Business.Common.Explorer
                 {
                     var businessObjectInfo = item.Portal.ConfigurationInfo.BusinessObjectInfos[guid];
                     return item.Portal.User.HasPermissionStatic(businessObjectInfo.SecurityGroupGUID,
-                        Permissions.Entity.Read, null, 0, null);
+                        ItemPermission.Read, null, 0, null);
                 })
                 .ToList();
         }
@@ -383,9 +383,9 @@ namespace Nortavex.Business.Common.Explorer
         private string GetFolderCountSql()
         {
             var sql = item.ReplaceSQL(info.CountSql).Replace(excludeFolderSqlCondition, "0 = 0");
-            var emailIdSqlWhere = BusinessSuiteBase.GetIdentifierSqlWhere(uniqIDs: null,
-                    uIDs: null, 
-                    BOGUID: Nortavex.Business.Constants.Activities.Objects.Email.Guid)
+            var emailIdSqlWhere = BusinessSuiteBase.GetIdentifierSqlWhere(identifierBoGuid: null,
+                    itemUniqueIds: null,
+                    boGuid: Nortavex.Business.Constants.Activities.Objects.Email.Guid)
                 .Replace("[{IDFIELD}]", "Dimension_ID");
 
             var tagSql = $@"

@@ -55,7 +55,7 @@ namespace Nortavex.Business.Common.ItemFollowing
                 { Opportunity.Id , new ProjectNotificationBuilder(portal)},
                 { Constants.Purchase.Objects.Invoice.Id, new CreditorInvoiceNotificationBuilder(portal)},
                 { Constants.Purchase.Objects.Order.Id, new PurchaseDocumentNotificationBuilder(portal) },
-                { PaymentOrder.Id, new CreditorPaymentOrderNotificationBuilder(portal)},
+                { Constants.Purchase.Objects.PaymentOrder.Id, new CreditorPaymentOrderNotificationBuilder(portal)},
                 { RequestForQuotation.Id, new PurchaseDocumentNotificationBuilder(portal) },
                 { Quote.Id, new QuoteNotificationBuilder(portal) },
                 { VersionedContract.Id, new SalesDocumentNotificationBuilder(portal) }

@@ -282,7 +282,7 @@ AND UserCreateEventSubscription_BusinessObject_ID IN ({string.Join(",", toDelete
                     Convert.ToInt64(r["UserCreateEventSubscription_ID"]));
                 foreach (var idToDelete in idsToDelete)
                 {
-                    Portal.DeleteItem(idToDelete, CreateObjectSubscription.Id);
+                    Portal.DeleteItem(idToDelete, Constants.Common.Objects.CreateObjectSubscription.Id);
                 }
             }
 
@@ -293,7 +293,7 @@ AND UserCreateEventSubscription_BusinessObject_ID IN ({string.Join(",", toDelete
                 BusinessItem? userCreateEventSubscription = null;
                 try
                 {
-                    userCreateEventSubscription = Portal.CreateItem(CreateObjectSubscription.Guid);
+                    userCreateEventSubscription = Portal.CreateItem(Constants.Common.Objects.CreateObjectSubscription.Guid);
                     userCreateEventSubscription.Properties["UserCreateEventSubscription_BusinessObject_ID"].ManagedValue = boid;
                     userCreateEventSubscription.Properties["UserCreateEventSubscription_User_ID"].ManagedValue = Portal.User.ID;
                     userCreateEventSubscription.SaveAndClose();
@@ -322,7 +322,7 @@ AND ({string.Join(" OR ", toDelete.Select(x => $"(UserItemAssignmentSubscription
                     Convert.ToInt64(r["UserItemAssignmentSubscription_ID"]));
                 foreach (var idToDelete in idsToDelete)
                 {
-                    Portal.DeleteItem(idToDelete, ItemAssignmentSubscription.Id);
+                    Portal.DeleteItem(idToDelete, Constants.Common.Objects.ItemAssignmentSubscription.Id);
                 }
             }
 
@@ -333,7 +333,7 @@ AND ({string.Join(" OR ", toDelete.Select(x => $"(UserItemAssignmentSubscription
                 BusinessItem? userItemAssignmentSubscription = null;
                 try
                 {
-                    userItemAssignmentSubscription = Portal.CreateItem(ItemAssignmentSubscription.Guid);
+                    userItemAssignmentSubscription = Portal.CreateItem(Constants.Common.Objects.ItemAssignmentSubscription.Guid);
                     userItemAssignmentSubscription.Properties["UserItemAssignmentSubscription_Item_BusinessObject_ID"].ManagedValue = entry.Boid;
                     userItemAssignmentSubscription.Properties["UserItemAssignmentSubscription_Item_PropertyName"].ManagedValue = entry.PropertyName;
                     userItemAssignmentSubscription.Properties["UserItemAssignmentSubscription_User_ID"].ManagedValue = Portal.User.ID;

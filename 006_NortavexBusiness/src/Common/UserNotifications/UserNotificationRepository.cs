@@ -133,7 +133,7 @@ UserNotification_Team_ID IN ({string.Join(",", teamIds)})
 			itemObj.Properties["UserNotification_Initiator"].Value = info.InitiatorName;
 			// The subject is cut to 500 characters with an ellipsis, which is presumably the
 			// column width.
-			itemObj.Properties["UserNotification_Subject"].Value = info.Subject.TruncateTo(500, useEllipsis: true);
+			itemObj.Properties["UserNotification_Subject"].Value = info.Subject.TruncateTo(500, addEllipsis: true);
 			itemObj.Properties["UserNotification_Text"].Value = info.Text;
 			itemObj.Properties["UserNotification_IsPrivate"].Value = info.PrivateNotificationId == Constants.Common.Dimensions.SecurityPrivate.Id;
 			AssignItemUniqueId(info.ItemId, itemObj.Properties["UserNotification_Item_ID"], itemObj.Properties["UserNotification_Item_BOID"]);

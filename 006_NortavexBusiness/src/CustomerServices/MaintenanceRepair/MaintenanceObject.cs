@@ -80,7 +80,7 @@ WHERE FinancialDocument_ID = {openingDocumentId}")
 
             // Depreciation runs in the background and can be cancelled; the window stays open only
             // on error or exception.
-            aci.GetCallingBusinessItem().ExecuteAsBackgroundProcess(
+            aci.GetCallingBusinessItem().ExecuteAsBackgroundProcess<IInteractive>(
                 new BackgroundProcessSettings
                 {
                     Title = nameof(CreateDepreciationTransactions),
@@ -184,7 +184,7 @@ WHERE FinancialDocument_ID = {openingDocumentId}")
                 return;
             }
             // With one company or fewer there is nothing to mismatch, so the query is skipped.
-            if (Portal.Cache.GetCachedIDs(Constants.Organization.Objects.Company.Guid).Count() <= 1)
+            if (Portal.Cache.GetCachedIDs(Constants.Organization.Objects.Company.Id).Count() <= 1)
             {
                 return;
             }
@@ -225,7 +225,7 @@ AND FinancialAccount_ItemSecurityActive = 1 AND NOT EXISTS (
         protected override void OnLayout()
         {
             base.OnLayout();
-            TreeGrid tgCases = Host.Control<TreeGrid>("TGCases");
+            TreeGrid tgCases = (TreeGrid)Host["TGCases"];
             tgCases.OnNewItem += OnNewCases;
 
             SetAvatar();

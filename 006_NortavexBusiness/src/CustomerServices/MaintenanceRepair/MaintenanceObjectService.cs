@@ -361,7 +361,7 @@ WHERE [MaintenanceServiceOccurrence_MaintenanceObjectService_ID] = {0}", ID);
             try
             {
                 RecurrenceFactory.CreateRecurrence(this, mapRecurrenceProperties)
-                                 .GetNextOccurrence(StartDate);
+                                 .GetNextOccurrence(StartDate, false);
             }
             catch (Exception ex)
             {
@@ -440,7 +440,7 @@ WHERE [MaintenanceServiceOccurrence_MaintenanceObjectService_ID] = {0}", ID);
                 // field when its control can be found. Null and default dates count as "no end".
                 property.FindControl()
                         ?.BalloonBox(Portal.Translation.GetTranslationText("ValidationRuleForEndDate"),
-                                     type: "msgbox2");
+                                     icon: "msgbox2");
 
                 return false;
             }

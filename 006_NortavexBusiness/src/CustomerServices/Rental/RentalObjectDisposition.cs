@@ -87,7 +87,7 @@ namespace Nortavex.Business.CustomerServices.Rental
                   };
 
                   View.Init(config);
-                  View.AddAction<IViewCalendarAction>(Category.None, CreateAppointment);
+                  View.AddAction<IViewCalendarAction>(Category.New, CreateAppointment);
 
                   var control = View.Control;
                   hostControl.SetControl(control);

@@ -23,9 +23,9 @@ namespace Nortavex.Business.CustomerServices.Scheduling
         /// <inheritdoc/>
         public IReadOnlyList<OccurrenceDateAndIndex> GetOccurrences(DateTime startDate, DateTime endDate)
         {
-            // Each occurrence's index is calculated from its start date, so the same date always
+            // A service schedule blocks no dates. Each occurrence's index is calculated from its start date, so the same date always
             // gives the same index.
-            return Recurrence.GetOccurrences(startDate, endDate).Select(occurrence =>
+            return Recurrence.GetOccurrences(startDate, endDate, Array.Empty<DateTime>()).Select(occurrence =>
             {
                 int index = Recurrence.CalculateOccurrenceIndex(occurrence.Start);
                 return new OccurrenceDateAndIndex(occurrence.Start, index);

@@ -35,7 +35,7 @@ namespace Nortavex.Business.CustomerServices.ServiceOrders
             if (!workTimePeriods.IsEmpty())
             {
                 // Duration is End minus Start. For example, 08:00 to 16:30 gives 8:30.
-                result.Add(TimeReasonType.WorkTime, workTimePeriods.Select(i => new TimePeriodInfo { Start = i.Start, Duration = i.End - i.Start }).ToList());
+                result.Add(TimeReasonType.Work, workTimePeriods.Select(i => new TimePeriodInfo { Start = i.Start, Duration = i.End - i.Start }).ToList());
             }
 
             var holidays = employeeCalendar.GetHolidays(start, end);
@@ -49,7 +49,7 @@ namespace Nortavex.Business.CustomerServices.ServiceOrders
             var absenceTimes = employeeCalendar.NonWorkTimes;
             if (!absenceTimes.IsEmpty())
             {
-                result.Add(TimeReasonType.BusinessTripVacation, absenceTimes.Select(i => new TimeAbsencePeriodInfo { Id = i.Id, Subject = i.Name, Start = i.Start, Duration = i.End - i.Start }).ToList<TimePeriodInfo>());
+                result.Add(TimeReasonType.Absence, absenceTimes.Select(i => new TimeAbsencePeriodInfo { Id = i.Id, Subject = i.Name, Start = i.Start, Duration = i.End - i.Start }).ToList<TimePeriodInfo>());
             }
             return result;
         }

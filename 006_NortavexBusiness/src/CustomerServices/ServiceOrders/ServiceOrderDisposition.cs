@@ -118,7 +118,7 @@ FROM terpCases";
                 View.Init(config);
 
                 // Add button for add new support request
-                View.AddAction<IViewButtonAction>(Category.General, delegate (IViewButtonAction a)
+                View.AddAction<IViewButtonAction>(Category.New, delegate (IViewButtonAction a)
                 {
                     var info = portal.ConfigurationInfo.BusinessObjectInfos[Constants.CustomerServices.Objects.SupportRequest.Guid];
                     a.Caption = info.CurrentCaption;

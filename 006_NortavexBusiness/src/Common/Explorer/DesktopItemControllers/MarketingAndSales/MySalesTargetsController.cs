@@ -24,7 +24,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
     class MySalesTargetsController : MyDeskBaseController<MySalesTargetsViewInfo, MySalesTargetsItemInfo>, IMySalesTargetsController
     {
         readonly IMySalesTargetsDesktopItem                                                 desktopItem;
-        IDictionary<int, CompanySite.EntityInfo>                                            companies;
+        IDictionary<int, Controls.CompanySite.EntityInfo>                                            companies;
         IDictionary<SalesTagetDateRangeWidgetFilter, DataQueryFilterItem>                   filterConditionsActualVals;
         IDictionary<SalesTagetDateRangeWidgetFilter, DataQueryFilterItem>                   filterConditionsTargetsVals;
         protected override long                                                             BusinessObjectId    => Constants.Sales.Objects.SalesTargetList.Id;

@@ -9,7 +9,6 @@ using System;
 using System.Drawing;
 using OblaTec.BusinessSuite.Activities;
 using OblaTec.BW2Browser.BusinessObjects;
-using CommandOptions = OblaTec.BW2Browser.CommandOptions;
 using Nortavex.BW2Client.Extensions;
 using System.Threading.Tasks;
 using System.Collections;
