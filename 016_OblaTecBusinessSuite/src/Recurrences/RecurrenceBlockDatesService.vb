@@ -71,9 +71,13 @@ Namespace Recurrences
         ''' the end of its last day.
         ''' </summary>
         Public Function LoadBlockDates(interval As Nortavex.DateTimeInterval, recurrenceId As Long) As HashSet(Of Date)
-            Dim sql As String = GetQuery(interval.Start, interval.End, "Recurrence_ID", " AND " & RecurrenceColumn & " = " & recurrenceId)
+            Dim blockDates As Table
+            Using dbs As OblaTec.BW2Browser.Database.DBScript = m_Portal.CreateDBScript()
+                dbs.AddSelect("blockDates", GetQuery(interval.Start, interval.End, "Recurrence_ID", " AND " & RecurrenceColumn & " = @1"), recurrenceId)
+                blockDates = dbs.Execute().GetTable("blockDates")
+            End Using
             Dim dates As HashSet(Of Date) = Nothing
-            If LoadBlockedDates(m_Portal.GetTable(sql)).TryGetValue(recurrenceId, dates) Then Return dates
+            If LoadBlockedDates(blockDates).TryGetValue(recurrenceId, dates) Then Return dates
             Return New HashSet(Of Date)
         End Function
 
@@ -86,8 +90,11 @@ Namespace Recurrences
         Public Sub BlockDate(dbs As OblaTec.BW2Browser.Database.DBScript, originalStartDate As Date, recurrenceId As Nortavex.ObjectModel.ItemUniqueId, occurrenceId As Nortavex.ObjectModel.ItemUniqueId, startDate As Date, endDate As Date)
             Dim table As String = BlockDatesTable()
             If table Is Nothing Then Return
+            Dim args As New List(Of Object) From {originalStartDate}
+            Dim recurrence As String = IdOrResolver(dbs, recurrenceId, args)
+            Dim occurrence As String = IdOrResolver(dbs, occurrenceId, args)
             dbs.AddSQL("INSERT INTO " & table & " (" & RecurrenceColumn & ", " & ActivityColumn & ", " & DateColumn & ") VALUES (" &
-                       IdOrResolver(dbs, recurrenceId) & ", " & IdOrResolver(dbs, occurrenceId) & ", @1)", originalStartDate)
+                       recurrence & ", " & occurrence & ", @1)", args.ToArray())
         End Sub
 
         ''' <summary>Deletes the block date that a stored occurrence (appointment) holds.</summary>
@@ -111,8 +118,12 @@ Namespace Recurrences
             Return table
         End Function
 
-        Private Shared Function IdOrResolver(dbs As OblaTec.BW2Browser.Database.DBScript, id As Nortavex.ObjectModel.ItemUniqueId) As String
-            If id.Id <> 0 Then Return id.Id.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        ''' <summary>A saved item's ID as the next parameter; an item saved in this script by its resolver.</summary>
+        Private Shared Function IdOrResolver(dbs As OblaTec.BW2Browser.Database.DBScript, id As Nortavex.ObjectModel.ItemUniqueId, args As List(Of Object)) As String
+            If id.Id <> 0 Then
+                args.Add(id.Id)
+                Return "@" & args.Count
+            End If
             Return OblaTec.BW2Browser.BusinessObjects.ResolveID.FromGuid(dbs, id.Guid)
         End Function
     End Class

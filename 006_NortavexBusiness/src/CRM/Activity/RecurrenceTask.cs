@@ -71,10 +71,15 @@ namespace Nortavex.Business.CRM.Activity
 		/// </summary>
 		public BusinessItem OpenOccurrenceItem(DateTime date)
 		{
-			var sql = $@"SELECT Activity_ID, Activity_BOID
+			Table table;
+			using (var dbs = Portal.CreateDBScript())
+			{
+				dbs.AddSelect("task", @"SELECT Activity_ID, Activity_BOID
 FROM terpActivities
-WHERE Activity_Recurrence_ID = {ID} AND CAST(Activity_DateStart AS date) = {BusinessProperty.GetTimeStamp(date.Date)}";
-			var task = Portal.GetTable(sql).GetTableRows().Select(r => new ItemUniqueId(r.AsInt64("Activity_ID"), r.AsInt64("Activity_BOID"))).FirstOrDefault();
+WHERE Activity_Recurrence_ID = @1 AND CAST(Activity_DateStart AS date) = @2", ID, date.Date);
+				table = dbs.Execute().GetTable("task");
+			}
+			var task = table.GetTableRows().Select(r => new ItemUniqueId(r.AsInt64("Activity_ID"), r.AsInt64("Activity_BOID"))).FirstOrDefault();
 			return task.IsEmpty ? null : OpenTypedItem<BusinessItem>(task.Id, task.Boid);
 		}
 
