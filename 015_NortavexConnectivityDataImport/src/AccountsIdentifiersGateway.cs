@@ -22,7 +22,7 @@ namespace Nortavex.Connectivity.DataImport
 
         public AccountsIdentifiersGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)  : base(p, config, resolver, itemResolver) 
         {
-            if (config.Option != ImportOption.CreateData)
+            if (config.Option != ImportOption.CreateAlways)
             {
                 throw new ArgumentException("Unsupported create/update option. Supported: Create Data");
             }
@@ -62,11 +62,11 @@ namespace Nortavex.Connectivity.DataImport
                 // Registers the new pair so that a duplicate later in the same file resolves and
                 // is ignored.
                 m_ItemResolver.RegisterItem(0, new [] {accountKey.ToString(), identifier, accountID.ToString()} );
-                _OnCreateItem(items);
+                _OnCreateItem(items, null);
             }
             else
             {
-                _OnIgnoreItem(items);
+                _OnIgnoreItem(items, null);
             }
         }
 

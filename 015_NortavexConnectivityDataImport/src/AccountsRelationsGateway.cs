@@ -91,17 +91,17 @@ namespace Nortavex.Connectivity.DataImport
                 case "AccountRelation_Second_Account_ID":
                     // Both account slots take an account number; an unknown number fails the item
                     // instead of writing an empty reference.
-                    id = m_AccountsResolver.ResolveID(value);
+                    id = m_AccountsResolver.ResolveID(new[] { value });
                     if (id == null)
                         throw new ArgumentException(string.Format("Account with number '{0}' not found", value));
                     break;
                 case "AccountRelation_Second_AccountContact_ID":
-                    id = m_AccountContactsResolver.ResolveID(value);
+                    id = m_AccountContactsResolver.ResolveID(new[] { value });
                     if (id == null)
                         throw new ArgumentException(string.Format("Contact with number '{0}' not found", value));
                     break;
                 case "AccountRelation_Personnel_ID":
-                    id = m_EmployeesResolver.ResolveID(value);
+                    id = m_EmployeesResolver.ResolveID(new[] { value });
                     if (id == null)
                         throw new ArgumentException(string.Format("Employer '{0}' not found", value));
                     break;

@@ -170,7 +170,7 @@ namespace Nortavex.Connectivity.DataImport
                 }
                 if (!string.IsNullOrEmpty(parentId))
                 {
-                    bItem.Properties["FinancialAccountStructure_Parent_FinancialAccountStructure_ID"].Value = new ResolveID(new ItemUniqueId(parentId), true);
+                    bItem.Properties["FinancialAccountStructure_Parent_FinancialAccountStructure_ID"].Value = new ResolveID(new Nortavex.ObjectModel.ItemUniqueId(parentId), true);
                 }
             }
 

@@ -33,16 +33,16 @@ namespace Nortavex.Connectivity.DataImport
         {
             base.OnCreate();
 
-            Properties.Add("Runtime_ChartOfAccounts_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.bwoInteger, true, PropertyInfo.ContentType.bwoContentIsPlain, 0);
-            Properties.Add("Runtime_UnifiedImport_FilePath", BusinessProperty.BusinessPropertyDataTypeEnum.bwoString, true, PropertyInfo.ContentType.bwoContentIsPlain, 0);
+            Properties.Add("Runtime_ChartOfAccounts_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
+            Properties.Add("Runtime_UnifiedImport_FilePath", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal, 0);
 
             ListItems cbOptionsItems = new ListItems(true);
-            cbOptionsItems.Add(ImportOption.CreateData, Enum.GetName(typeof(ImportOption), ImportOption.CreateData));
-            // Only CreateData is offered and the field is read-only, so the first step always
+            cbOptionsItems.Add(ImportOption.CreateAlways, Enum.GetName(typeof(ImportOption), ImportOption.CreateAlways));
+            // Only CreateAlways is offered and the field is read-only, so the first step always
             // creates.
-            var dataImportOption = Properties.Add("Runtime_UnifiedImport_FinancialAccounts_Options", BusinessProperty.BusinessPropertyDataTypeEnum.bwoByte, true, PropertyInfo.ContentType.bwoContentIsPlain, 0);
+            var dataImportOption = Properties.Add("Runtime_UnifiedImport_FinancialAccounts_Options", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal, 0);
             dataImportOption.ListItems = cbOptionsItems;
-            dataImportOption.Value = ImportOption.CreateData;
+            dataImportOption.Value = ImportOption.CreateAlways;
             dataImportOption.ReadOnly = true;
 
             var dataImportSection = ConfigurationManager.GetSection("dataImport") as DataImportSection;
@@ -56,7 +56,7 @@ namespace Nortavex.Connectivity.DataImport
                 m_ImportConfig.SingleTransaction = true;
                 m_ImportConfig.ActivationAfterImport = true;
 
-                m_ImportConfig.Option = ImportOption.CreateOrUpdateData;
+                m_ImportConfig.Option = ImportOption.OverrideExistingData;
 
                 // set tracker configuration
                 try
@@ -122,7 +122,7 @@ namespace Nortavex.Connectivity.DataImport
         private void InitImportFinancialAccountStructuresConfiguration(List<long> financialAccountIds = null)
         {
             InitConfiguration(
-                ImportOption.CreateData, true, "ChartOfAccountsGateway",
+                ImportOption.CreateAlways, true, "ChartOfAccountsGateway",
                 "Nortavex.Connectivity.DataImport.ChartOfAccountsGateway, Nortavex.Connectivity.DataImport.Business",
                 Convert.ToInt64(Properties["Runtime_ChartOfAccounts_Dimension_ID"].Value), financialAccountIds);
         }
@@ -209,7 +209,7 @@ namespace Nortavex.Connectivity.DataImport
                             var importFinancialAccountsOption =
                                 (ImportOption)Convert.ToInt32(Properties["Runtime_UnifiedImport_FinancialAccounts_Options"].Value);
 
-                            if (importFinancialAccountsOption == ImportOption.CreateData)
+                            if (importFinancialAccountsOption == ImportOption.CreateAlways)
                             {
                                 // Muss vor dem jeweiligen Importschritt ausgeführt werden!
                                 d1MandantOrgFundElements = GetFinancialAccountsIds();
@@ -221,7 +221,7 @@ namespace Nortavex.Connectivity.DataImport
                             var importSuccessful = RunInteractiveImport();
                             if (importSuccessful)
                             {
-                                if (importFinancialAccountsOption == ImportOption.CreateData)
+                                if (importFinancialAccountsOption == ImportOption.CreateAlways)
                                 {
                                     d1MandantOrgFundElements_NewIds = GetFinancialAccountsIds();
 

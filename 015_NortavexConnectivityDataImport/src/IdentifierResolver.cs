@@ -28,7 +28,7 @@ namespace Nortavex.Connectivity.DataImport
                 m_Portal.GetTableNoCacheUpdate(query);
         }
 
-        public Nortavex.ObjectModel.ItemUniqueId ResolveID(string code, long parentCodeID)
+        public ItemUniqueId ResolveID(string code, long parentCodeID)
         {
             // Returns null when nothing was loaded or no rows match the linked item.
             if (m_ExistingItemsTable == null || m_ExistingItemsTable.RowCount == 0)

@@ -91,7 +91,7 @@ AND ItemAdditionalRelation_Related_Item_ID = {1}", itemUniqueId.Id, identifierId
             }
         }
 
-        private Boolean LinkExists(ItemUniqueId itemUniqueId, IdentifierInfo identifier)
+        private Boolean LinkExists(Nortavex.ObjectModel.ItemUniqueId itemUniqueId, IdentifierInfo identifier)
         {
             // A new item cannot have links yet, so the lookup is skipped.
             if(itemUniqueId.Id == 0) // do not check as the object having no id will be new (even linked only to dimensions)

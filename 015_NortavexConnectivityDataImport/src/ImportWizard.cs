@@ -28,17 +28,17 @@ namespace Nortavex.Connectivity.DataImport
             Menus.Add("SaveConfigurationAs",    "SaveConfiguration",    "folder_saveto",  "");
             Menus.Add("LoadConfiguration",      "LoadConfiguration",    "folder_open",    "");
 
-            Properties.Add("Runtime_UnifiedImport_CancelOnError", BusinessProperty.BusinessPropertyDataTypeEnum.Bool,   true);
-            Properties.Add("Runtime_UnifiedImport_SingleTransaction", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, true);
-            Properties.Add("Runtime_UnifiedImport_BatchSize", BusinessProperty.BusinessPropertyDataTypeEnum.Integer, true);
-            Properties.Add("Runtime_UnifiedImport_ActivationAfterImport", BusinessProperty.BusinessPropertyDataTypeEnum.Bool, true);
+            Properties.Add("Runtime_UnifiedImport_CancelOnError", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean,   true);
+            Properties.Add("Runtime_UnifiedImport_SingleTransaction", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true);
+            Properties.Add("Runtime_UnifiedImport_BatchSize", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true);
+            Properties.Add("Runtime_UnifiedImport_ActivationAfterImport", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true);
 
-            Properties.Add("Runtime_UnifiedImport_FilePath", BusinessProperty.BusinessPropertyDataTypeEnum.String, true);
+            Properties.Add("Runtime_UnifiedImport_FilePath", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true);
 
             ListItems items = new ListItems(true);
-            // PerformInsert is the only option added to this list explicitly.
-            items.AddEnum(ImportOption.PerformInsert, null);
-            Properties.Add("Runtime_UnifiedImport_Options", BusinessProperty.BusinessPropertyDataTypeEnum.Enum, true).ListItems
+            // AddEnum lists every ImportOption member; the value given only names the enum.
+            items.AddEnum(ImportOption.CreateAlways, null);
+            Properties.Add("Runtime_UnifiedImport_Options", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true).ListItems
                 = items;
 
             // Null when the application config has no dataImport section; the list properties are
@@ -71,7 +71,7 @@ namespace Nortavex.Connectivity.DataImport
                 m_ImportConfig.CancelOnError = true;
                 m_ImportConfig.BatchSize = 20;
                 m_ImportConfig.ActivationAfterImport = true;
-                m_ImportConfig.Option = ImportOption.PerformFullImport;
+                m_ImportConfig.Option = ImportOption.OverrideExistingData;
                 
                 // If the section or its TextLogfileTracker entry is absent, the default has no
                 // tracker.
@@ -96,7 +96,7 @@ namespace Nortavex.Connectivity.DataImport
         private void AddListProperty<T>(string name, DataImportElementCollection<T> configSectionElementCollection, bool addEmptyElement)
             where T: DataImportElement
         {
-            BusinessProperty prop = Properties.Add(name, BusinessProperty.BusinessPropertyDataTypeEnum.Enum, true);
+            BusinessProperty prop = Properties.Add(name, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true);
 
             ListItems items = new ListItems(true);
             

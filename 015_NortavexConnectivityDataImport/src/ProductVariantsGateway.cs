@@ -122,7 +122,7 @@ namespace Nortavex.Connectivity.DataImport
                 {
                     // Setting ProductVariant_Product_ID directly,
                     // because currently imported Variant Product may be non-committed in DB
-                    bItem.Properties["ProductVariant_Product_ID"].ManagedValue  = new ResolveID(new ItemUniqueId(m_VariantProduct.ImportedVariantProducts[productCode]));
+                    bItem.Properties["ProductVariant_Product_ID"].ManagedValue  = new ResolveID(new Nortavex.ObjectModel.ItemUniqueId(m_VariantProduct.ImportedVariantProducts[productCode]));
                 }
                 else
                 {
@@ -134,7 +134,7 @@ namespace Nortavex.Connectivity.DataImport
             {
                 // Moving an existing variant to another product is rejected; new variants (ID 0)
                 // may take any parent.
-                if (ImportOption == ImportOption.PerformFullImport || ImportOption == ImportOption.PerformUpdate)
+                if (ImportOption == ImportOption.OverrideExistingData || ImportOption == ImportOption.OverrideOnlyExistingData)
                 {
                     if (bItem.ID != 0)
                     {

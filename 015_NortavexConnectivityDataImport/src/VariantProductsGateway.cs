@@ -90,7 +90,7 @@ namespace Nortavex.Connectivity.DataImport
         public void InitializeKeyFieldResolver()
         {
             // Insert-only imports never match existing products, so the resolver is not loaded.
-            if (ImportOption != ImportOption.PerformInsert)
+            if (ImportOption != ImportOption.CreateAlways)
             {
                 m_ItemResolver.Initialize();
             }

@@ -27,7 +27,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Update options are refused up front, since existing items are also rejected in
             // ImportItem.
-            if (config.Option != ImportOption.CreateData)
+            if (config.Option != ImportOption.CreateAlways)
             {
                 throw new ArgumentException("Unsupported create/update option. Supported: Create Data");
             }

@@ -5,7 +5,6 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Connectivity.DataImport;
-using KBSoft.ProgressReporting;
 using static Nortavex.Business.Constants.Products.Objects;
 
 namespace Nortavex.Connectivity.DataImport.Gateways
@@ -20,7 +19,7 @@ namespace Nortavex.Connectivity.DataImport.Gateways
 
         // Public Members (1)
 
-        public ProductVariantAccountGateway(OblaTec.BW2Browser.Portal p, DataImportConfig config,IGatewayResolver resolver, OblaTec.BW2Browser.Database.KeyFieldResolver itemResolver)
+        public ProductVariantAccountGateway(OblaTec.BW2Browser.Portal p, DataImportConfig config,IGatewayResolver resolver, KeyFieldResolver itemResolver)
             : base(p, config, resolver, itemResolver)
         {
             m_ItemResolver = new KeyFieldTableResolver(p, new String[] { "ProductVariantAccount_ProductVariant_ID", 
@@ -50,7 +49,7 @@ namespace Nortavex.Connectivity.DataImport.Gateways
             BusinessItem biProduct = null;
             try
             {
-                biProduct = m_Portal.OpenItem(productId, BusinessItem.OpenStyle.ReadOnlyMode);
+                biProduct = m_Portal.OpenItem(productId, BusinessItem.OpenStyle.OpenReadOnly);
                 bItem = biProduct.CreateItem(m_BOGUID);
 
                 String account = (string)items["ProductVariantAccount_Account_ID"];
@@ -70,12 +69,12 @@ namespace Nortavex.Connectivity.DataImport.Gateways
 
         /// <summary>
         /// Returns a new item, an existing row opened in edit mode, or null when the import option
-        /// says to skip the row. With AddOnly no lookup is made and the new item is returned.
+        /// says to skip the row. With CreateAlways no lookup is made and the new item is returned.
         /// </summary>
         protected BusinessItem TryLoadExistingRelation(BusinessItem bItem, String accountKey, Int64 productVariantId, BusinessItem biProduct)
         {                        
             //set account ID - based on the property's key field.
-            if (ImportOption != ImportOption.AddOnly)
+            if (ImportOption != ImportOption.CreateAlways)
             {
                 SetProperty(bItem, bItem.BusinessObject.PropertyInfos["ProductVariantAccount_Account_ID"], accountKey);
                 // The value is read back after SetProperty so the query uses the resolved numeric
@@ -96,7 +95,7 @@ AND ProductVariantAccount_ProductVariant_ID = {2}", m_Portal.GetItemIDbyGUID(m_B
                 {
                     // When no row exists, this option closes and drops the new item instead of
                     // inserting it.
-                    if (ImportOption == ImportOption.UpdateOnlyInsertIAbsent)
+                    if (ImportOption == ImportOption.OverrideOnlyExistingData)
                     {
                         bItem.Close();
                         bItem = null;
@@ -107,7 +106,7 @@ AND ProductVariantAccount_ProductVariant_ID = {2}", m_Portal.GetItemIDbyGUID(m_B
                 {
                     // When a row already exists, this option skips it. Any other option reopens
                     // that row in edit mode for update.
-                    if (ImportOption == ImportOption.InsertIAbsentOnly)
+                    if (ImportOption == ImportOption.IgnoreExistingData)
                     {
                         bItem.Close();
                         bItem = null;
@@ -116,7 +115,7 @@ AND ProductVariantAccount_ProductVariant_ID = {2}", m_Portal.GetItemIDbyGUID(m_B
                     else
                     {
                         bItem.Close();
-                        bItem = biProduct.OpenItem((Int64)existingRowId, m_Portal.GetItemIDbyGUID(m_BOGUID), BusinessItem.OpenStyle.EditMode);
+                        bItem = biProduct.OpenItem((Int64)existingRowId, m_Portal.GetItemIDbyGUID(m_BOGUID), BusinessItem.OpenStyle.OpenForWrite);
                     }
                 }
             }        
