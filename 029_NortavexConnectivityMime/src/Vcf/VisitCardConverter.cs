@@ -218,7 +218,7 @@ namespace Nortavex.Connectivity.Mime.Vcf
 
 			try
 			{
-				v = (VCard)Portal.CurrentInstance.OpenItem(vCardId, BusinessItem.OpenStyle.OpenForExternalUse, null);
+				v = (VCard)Portal.CurrentInstance.OpenItem(vCardId, BusinessItem.OpenStyle.OpenReadOnly, null);
 				this.AddVcfAttachment(v, message);
 			}
 			finally
