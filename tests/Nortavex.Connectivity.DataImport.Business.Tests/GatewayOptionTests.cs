@@ -1,5 +1,8 @@
 using System;
+using System.IO;
+using System.Xml;
 using System.Xml.Linq;
+using Nortavex.Connectivity.DataImport.Configuration;
 using Xunit;
 
 namespace Nortavex.Connectivity.DataImport.Business.Tests
@@ -31,6 +34,28 @@ namespace Nortavex.Connectivity.DataImport.Business.Tests
 		{
 			Assert.NotNull(Build<CustomerRelationsGateway>("OverrideExistingData", 1));
 			Assert.Throws<ArgumentException>(() => Build<SupplierRelationsGateway>("OverrideExistingData"));
+		}
+	
+		/// <summary>The dataImport section of the program's configuration file.</summary>
+		private sealed class Section : DataImportSection
+		{
+			public Section(string xml) => DeserializeSection(XmlReader.Create(new StringReader(xml)));
+		}
+
+		[Fact]
+		public void Gateways_of_one_assembly_are_configured_by_name_and_built_from_their_class()
+		{
+			var assembly = typeof(WarehouseItemsGateway).Assembly.GetName().Name + ".dll";
+			var section = new Section("<dataImport><gateways>" +
+				$"<add name='Warehouse' translationKey='WarehouseItems' assemblyFileName='{assembly}' typeName='{typeof(WarehouseItemsGateway).FullName}' />" +
+				$"<add name='Identifiers' assemblyFileName='{assembly}' typeName='{typeof(AccountsIdentifiersGateway).FullName}' />" +
+				"</gateways></dataImport>");
+
+			var config = new DataImportConfig(new XElement("Import", new XAttribute("name", "Test"), new XElement("CreateUpdateOption", "CreateAlways"), new XElement("BatchSize", 1),
+				new XElement("Gateway", new XAttribute("name", "Warehouse"), new XAttribute("class", section.Gateways["Warehouse"].ElementType))));
+
+			Assert.Equal("WarehouseItems", section.Gateways["Warehouse"].TranslationKey);
+			Assert.IsType<WarehouseItemsGateway>(new DataImportBuilder(null, config).BuildGateway());
 		}
 	}
 }

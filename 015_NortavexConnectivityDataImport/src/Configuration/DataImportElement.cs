@@ -6,6 +6,34 @@ namespace Nortavex.Connectivity.DataImport.Configuration
     public class DataImportElement : ConfigurationElement
     {
         /// <summary>
+        /// The entry's name: the key of its collection and the name an import configuration gives
+        /// the part (e.g. "TextLogfileTracker").
+        /// </summary>
+        [ConfigurationProperty("name", IsRequired = true)]
+        public String Name
+        {
+            get { return (String)this["name"]; }
+        }
+
+        /// <summary>
+        /// Caption key of the entry in the import wizard's lists.
+        /// </summary>
+        [ConfigurationProperty("translationKey", IsRequired = false)]
+        public String TranslationKey
+        {
+            get { return (String)this["translationKey"]; }
+        }
+
+        /// <summary>
+        /// The implementing class as an import configuration's class attribute names it:
+        /// "type name, assembly name".
+        /// </summary>
+        public String ElementType
+        {
+            get { return TypeName + ", " + System.IO.Path.GetFileNameWithoutExtension(AssemblyFileName); }
+        }
+
+        /// <summary>
         /// This attribute is not required. When it is absent, the int value falls back to its
         /// default of 0.
         /// </summary>

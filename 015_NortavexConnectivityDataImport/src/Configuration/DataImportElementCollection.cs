@@ -23,9 +23,8 @@ namespace Nortavex.Connectivity.DataImport.Configuration
 
         protected override object GetElementKey(ConfigurationElement element)
         {
-            // Only the assembly file name is used as the key; the type name plays no part in
-            // lookups or duplicate checks.
-            return ((T)element).AssemblyFileName;
+            // Entries are looked up by their name (one assembly holds many gateways).
+            return ((T)element).Name;
         }
     }
 }

@@ -8,6 +8,13 @@ Namespace Forms
         Friend m_Args As Hashtable
 
         ''' <summary>
+        ''' Names of control events, for callers that compare Name with a member's text.
+        ''' </summary>
+        Public Enum ControlEventNameCode
+            Click
+        End Enum
+
+        ''' <summary>
         ''' A passed table is copied, so later changes to it do not reach this event. The copy keeps
         ''' the default case-sensitive lookup. With no table, the first set creates a
         ''' case-insensitive one.
