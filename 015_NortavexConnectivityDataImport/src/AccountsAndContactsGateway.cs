@@ -112,14 +112,14 @@ namespace Nortavex.Connectivity.DataImport
 
             // The resolver loads existing rows only when updates are possible; create-only imports
             // never look items up.
-            if (this.ImportOption != ImportOption.CreateOnly)
+            if (this.ImportOption != ImportOption.CreateAlways)
             {
                 m_ItemResolver.Initialize();
             }
 
             base.CheckFields();
 
-            if (this.ImportOption != ImportOption.CreateOnly)
+            if (this.ImportOption != ImportOption.CreateAlways)
             {
                 // The account ID is added as a key only now, after base checks, so
                 // CheckUpdateFields does not require it in the data.
@@ -135,7 +135,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             base.CheckUpdateFields();
 
-            if (this.ImportOption != ImportOption.CreateOnly)
+            if (this.ImportOption != ImportOption.CreateAlways)
             {
                 // Every contact key field must appear in the mapped fields, otherwise matching is
                 // impossible.
@@ -267,7 +267,7 @@ namespace Nortavex.Connectivity.DataImport
             try
             {
                 // A contact of a new account cannot exist yet, so it is always created.
-                if (accountID is ResolveID || this.ImportOption == ImportOption.CreateOnly)
+                if (accountID is ResolveID || this.ImportOption == ImportOption.CreateAlways)
                 {
                     bItem = m_Portal.CreateItem(m_ContactGUID, true);
                 }
@@ -293,17 +293,17 @@ namespace Nortavex.Connectivity.DataImport
                     if (id == null)
                     {
                         // Update-only imports ignore contacts that are not found.
-                        if (this.ImportOption != ImportOption.UpdateOnly)
+                        if (this.ImportOption != ImportOption.OverrideOnlyExistingData)
                         {
                             bItem = m_Portal.CreateItem(m_ContactGUID, true);
                         }
                     }
                     else if (id.Id != 0)
                     {
-                        if (this.ImportOption == ImportOption.UpdateOrCreate ||
-                            this.ImportOption == ImportOption.UpdateOnly)
+                        if (this.ImportOption == ImportOption.OverrideExistingData ||
+                            this.ImportOption == ImportOption.OverrideOnlyExistingData)
                         {
-                            bItem = m_Portal.OpenItem(id.Id, BusinessItem.OpenStyle.OpenForUpdate, null);
+                            bItem = m_Portal.OpenItem(id.Id, BusinessItem.OpenStyle.OpenForWrite, null);
                             long contactAccountID = Convert.ToInt64(bItem.Properties["AccountContact_Account_ID"].Value);
                             // A contact found under another account stops the import rather than
                             // being moved.
@@ -323,7 +323,7 @@ namespace Nortavex.Connectivity.DataImport
                     bItem.Properties["AccountContact_ImportRequiresActivation"].ManagedValue = true;
                     ImportItemValues(bItem, contact.Properties);
 
-                    if (this.ImportOption != ImportOption.CreateOnly)
+                    if (this.ImportOption != ImportOption.CreateAlways)
                     {
                         List<string> fieldValues = new List<string>();
                         foreach (var field in m_ContactItemResolver.KeyFields)

@@ -150,7 +150,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             long id = 0;
 
-            if (this.ImportOption != ImportOption.CreateOnly)
+            if (this.ImportOption != ImportOption.CreateAlways)
             {
                 var existingId = FindExistingItemID(items);
                 if (existingId != null)

@@ -248,26 +248,26 @@ namespace Nortavex.Connectivity.DataImport
 
         protected void OnAddProperties()
         {
-            BW2Browser.BusinessObjects.BusinessProperty prop = this.Properties.Add("Runtime_FilePath", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            BW2Browser.BusinessObjects.BusinessProperty prop = this.Properties.Add("Runtime_FilePath", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.RequiresValue = true;
-            this.Properties.Add("Runtime_FolderPath", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            this.Properties.Add("Runtime_FolderPath", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 
 
-            prop = this.Properties.Add("Runtime_AddIdentifier_ProjectAccontType_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add("Runtime_AddIdentifier_ProjectAccontType_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.BrowseGUID = ProjectPartnerType.Guid;
 
-            prop = this.Properties.Add("Runtime_AddIdentifier_Identifier_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add("Runtime_AddIdentifier_Identifier_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.BrowseGUID = Tag.Guid;
             prop.UserValidationRuleSQL = GetIdentifierSqlWhere(Tag.Guid, Accounts.Groups.Accounts.Guid);
 
-            prop = this.Properties.Add("Runtime_Default_FirstContact_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add("Runtime_Default_FirstContact_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.BrowseGUID = "12187e99-1500-47f0-a7b2-82b425bcb075";
 
-            prop = this.Properties.Add("Runtime_Default_Personnel_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add("Runtime_Default_Personnel_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.RequiresValue = true;
             prop.BrowseGUID = Organization.Groups.Employees.Guid;
 
-            prop = this.Properties.Add("Runtime_Default_Project_Personnel_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add("Runtime_Default_Project_Personnel_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.RequiresValue = false;
             prop.BrowseGUID = Organization.Groups.Employees.Guid;
 
@@ -280,7 +280,7 @@ namespace Nortavex.Connectivity.DataImport
             }
 
 
-            prop = this.Properties.Add("Runtime_PostCode_ProjectAccontType_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add("Runtime_PostCode_ProjectAccontType_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.BrowseGUID = ProjectPartnerType.Guid;
 
             Int64 company = 0;
@@ -300,18 +300,18 @@ namespace Nortavex.Connectivity.DataImport
                 companySite = Convert.ToInt64(this.Portal.User.GetPropertyValue("Personnel_CompanySite_ID"));
             }
 
-            prop = this.Properties.Add("Runtime_Company_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add("Runtime_Company_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.BrowseGUID = Organization.Objects.Company.Guid;
             prop.Value = company;
 
-            prop = this.Properties.Add("Runtime_CompanySite_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add("Runtime_CompanySite_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.BrowseGUID = Organization.Objects.CompanySite.Guid;
             // Only sites belonging to the currently chosen company pass validation. The
             // placeholder is filled from Runtime_Company_ID.
             prop.UserValidationRuleSQL = "CompanySite_Company_ID = [{Runtime_Company_ID}]";
             prop.Value = companySite;
 
-            prop = this.Properties.Add(ImportFormatPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Int64, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add(ImportFormatPropertyName, BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.BrowseGUID = ConstructionProjectImportFormat.Guid;
             // Starts from the user's default format. If that is empty, it falls back to
             // Infomanager.
@@ -322,15 +322,15 @@ namespace Nortavex.Connectivity.DataImport
             }
 
 
-            this.Properties.Add("Runtime_AddressCheck", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            this.Properties.Add("Runtime_AddressCheck", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 
-            this.Properties.Add("Runtime_ContactCheck", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            this.Properties.Add("Runtime_ContactCheck", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 
-            this.Properties.Add("Runtime_NotOverwriteAddresses", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            this.Properties.Add("Runtime_NotOverwriteAddresses", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 
-            this.Properties.Add("Runtime_NotOverwriteContacts", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.Boolean, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            this.Properties.Add("Runtime_NotOverwriteContacts", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 
-            prop = this.Properties.Add("Runtime_ProjectCode_Prefix", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.String, true, BW2Browser.Infos.PropertyInfo.ContentType.ControlText, 0);
+            prop = this.Properties.Add("Runtime_ProjectCode_Prefix", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             // This default is overwritten by a saved prefix, if one exists.
             prop.Value = "BB_";
 
@@ -529,20 +529,20 @@ namespace Nortavex.Connectivity.DataImport
             // are inserted. Otherwise existing addresses are updated as well.
             if (this.Properties["Runtime_NotOverwriteAddresses"].ValueAsBoolean)
             {
-                gatewayElement.Add(new XElement("Account_ImportOption", ImportOption.InsertOnly));
+                gatewayElement.Add(new XElement("Account_ImportOption", ImportOption.IgnoreExistingData));
             }
             else
             {
-                gatewayElement.Add(new XElement("Account_ImportOption", ImportOption.UpdateInsert));
+                gatewayElement.Add(new XElement("Account_ImportOption", ImportOption.OverrideExistingData));
             }
 
             if (this.Properties["Runtime_NotOverwriteContacts"].ValueAsBoolean)
             {
-                gatewayElement.Add(new XElement("Contact_ImportOption", ImportOption.InsertOnly));
+                gatewayElement.Add(new XElement("Contact_ImportOption", ImportOption.IgnoreExistingData));
             }
             else
             {
-                gatewayElement.Add(new XElement("Contact_ImportOption", ImportOption.UpdateInsert));
+                gatewayElement.Add(new XElement("Contact_ImportOption", ImportOption.OverrideExistingData));
             }
 
             // A null prefix is written as an empty element, so the gateway always receives the
@@ -679,10 +679,10 @@ namespace Nortavex.Connectivity.DataImport
             configContainer.Add(this.CreateTrackerConfigurationElement());
 
 
-            // UpdateInsert updates existing records and inserts new ones. Per-address and
+            // OverrideExistingData updates existing records and inserts new ones. Per-address and
             // per-contact behaviour is set separately in the gateway element.
             DataImportConfig config = new DataImportConfig(configContainer);
-            config.Option = ImportOption.UpdateInsert;
+            config.Option = ImportOption.OverrideExistingData;
             // With batch size 1, no single transaction and no cancel on error, each record is
             // committed on its own. A failing record does not stop or roll back the ones already
             // imported.

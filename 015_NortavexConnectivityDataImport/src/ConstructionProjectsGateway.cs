@@ -91,10 +91,10 @@ namespace Nortavex.Connectivity.DataImport
         private ProjectPartnerTypeIdentifierCollection m_PartnerTypeIdentifiers = new ProjectPartnerTypeIdentifierCollection();
 
         // Valid import option for project account
-        private ImportOption m_AccountImportOption = ImportOption.CreateOrUpdateData;
+        private ImportOption m_AccountImportOption = ImportOption.OverrideExistingData;
 
         // Valid import option for account contact
-        private ImportOption m_ContactImportOption = ImportOption.CreateOrUpdateData;
+        private ImportOption m_ContactImportOption = ImportOption.OverrideExistingData;
 
         // Flag for usage validation
         private bool m_AccountInteractiveCheck = true;
@@ -189,20 +189,20 @@ namespace Nortavex.Connectivity.DataImport
                 if (element != null)
                 {
                     // Comparison ignores case; an unrecognized value keeps the default
-                    // CreateOrUpdateData.
-                    if (String.Compare(element.Value, ImportOption.CreateOnly.ToString(), true) == 0)
-                        m_AccountImportOption = ImportOption.CreateOnly;
-                    if (String.Compare(element.Value, ImportOption.CreateOrUpdateData.ToString(), true) == 0)
-                        m_AccountImportOption = ImportOption.CreateOrUpdateData;
+                    // OverrideExistingData.
+                    if (String.Compare(element.Value, ImportOption.IgnoreExistingData.ToString(), true) == 0)
+                        m_AccountImportOption = ImportOption.IgnoreExistingData;
+                    if (String.Compare(element.Value, ImportOption.OverrideExistingData.ToString(), true) == 0)
+                        m_AccountImportOption = ImportOption.OverrideExistingData;
                 }
 
                 element = config.GatewayElement.Element("Contact_ImportOption");
                 if (element != null)
                 {
-                    if (String.Compare(element.Value, ImportOption.CreateOnly.ToString(), true) == 0)
-                        m_ContactImportOption = ImportOption.CreateOnly;
-                    if (String.Compare(element.Value, ImportOption.CreateOrUpdateData.ToString(), true) == 0)
-                        m_ContactImportOption = ImportOption.CreateOrUpdateData;
+                    if (String.Compare(element.Value, ImportOption.IgnoreExistingData.ToString(), true) == 0)
+                        m_ContactImportOption = ImportOption.IgnoreExistingData;
+                    if (String.Compare(element.Value, ImportOption.OverrideExistingData.ToString(), true) == 0)
+                        m_ContactImportOption = ImportOption.OverrideExistingData;
                 }
 
                 element = config.GatewayElement.Element("Project_Company_ID");
@@ -250,7 +250,7 @@ namespace Nortavex.Connectivity.DataImport
         public override void Import(XDocument XMLData)
         {
             // CreateData is rejected; only options handled by GetBusinessItem are accepted.
-            if (ImportOption == ImportOption.CreateData)
+            if (ImportOption == ImportOption.CreateAlways)
             {
                 throw new Exception("Import option 'Create data' is not supported at Construction projects import");
             }
@@ -1212,14 +1212,14 @@ VALUES (@1, {0}, {1})", m_FormatType, projectId), externalId);
                         bAccount = m_Portal.CreateItem(Constants.Accounts.Objects.Account.Guid);
                         isNewItem = true;
                     }
-                    else if (accountId.Id != 0 && !accountId.Changed && m_AccountImportOption == ImportOption.CreateOrUpdateData)
+                    else if (accountId.Id != 0 && !accountId.Changed && m_AccountImportOption == ImportOption.OverrideExistingData)
                     {
                         bAccount = m_Portal.OpenItem(accountId.Id);
                         isNewItem = false;
                     }
                     else
                     {
-                        // Any other case (pending id from this run, changed item, or CreateOnly)
+                        // Any other case (pending id from this run, changed item, or IgnoreExistingData)
                         // leaves the account untouched and only records its relations below.
                         bAccount = null;
                     }
@@ -1518,7 +1518,7 @@ VALUES (@1, {0}, {1})", m_FormatType, accountId), externalId);
                                 bContact = m_Portal.CreateItem(Constants.Accounts.Objects.Contact.Guid);
                                 isNewItem = true;
                             }
-                            else if (sContact.Id != 0 && sContact.Changed == false && m_ContactImportOption == ImportOption.CreateOrUpdateData)
+                            else if (sContact.Id != 0 && sContact.Changed == false && m_ContactImportOption == ImportOption.OverrideExistingData)
                             {
                                 // import to an existing item
                                 bContact = m_Portal.OpenItem(sContact.Id);
@@ -1672,9 +1672,9 @@ VALUES (@1, {0}, {1})", m_FormatType, contactId), externalId);
 
             if (result == 0)
             {
-                if (ImportOption != ImportOption.UpdateOnlyNewItems)
+                if (ImportOption != ImportOption.OverrideOnlyExistingData)
                 {
-                    // A new item is created only when the import option is not UpdateOnlyNewItems;
+                    // A new item is created only when the import option is not OverrideOnlyExistingData;
                     // the return value true marks the item as new, which drives the code mapping,
                     // employee assignment and create event in the caller.
                     bItem = m_Portal.CreateItem(m_BOGUID, false);
@@ -1685,10 +1685,10 @@ VALUES (@1, {0}, {1})", m_FormatType, contactId), externalId);
                     return false;
                 }
             }
-            else if (ImportOption == ImportOption.CreateOrUpdateData || ImportOption == ImportOption.UpdateOnlyNewItems)
+            else if (ImportOption == ImportOption.OverrideExistingData || ImportOption == ImportOption.OverrideOnlyExistingData)
             {
-                // Existing projects are opened and updated only for CreateOrUpdateData and
-                // UpdateOnlyNewItems; for any other option the method returns false with bItem
+                // Existing projects are opened and updated only for OverrideExistingData and
+                // OverrideOnlyExistingData; for any other option the method returns false with bItem
                 // still null, and the caller reports the project as ignored.
                 bItem = m_Portal.OpenItem(result, item.Boid, BusinessItem.OpenStyle.ForReading);
                 return false;

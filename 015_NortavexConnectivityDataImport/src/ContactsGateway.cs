@@ -72,7 +72,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Check for an existing contact
             long id = 0;
-            if (this.ImportOption != ImportOption.AlwaysNew)
+            if (this.ImportOption != ImportOption.CreateAlways)
             {
                 var existingItem = FindExistingItemID(items);
 
@@ -156,7 +156,7 @@ namespace Nortavex.Connectivity.DataImport
                 // When updating, moving a contact that already has an account to a different
                 // account is rejected with a translated message. Setting the account for the first
                 // time, from 0, is allowed.
-                if ((ImportOption == ImportOption.AlwaysUpdate) || (ImportOption == ImportOption.UpdateOrCreateNew))
+                if ((ImportOption == ImportOption.OverrideOnlyExistingData) || (ImportOption == ImportOption.OverrideExistingData))
                 {
                     if ((iOldValue != 0) && (iOldValue != iNewValue))
                     {

@@ -23,7 +23,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Any option other than CreateData is rejected when the gateway is built, before any
             // rows are read.
-            if (config.Option != ImportOption.CreateData)
+            if (config.Option != ImportOption.CreateAlways)
             {
                 throw new ArgumentException("Unsupported create/update option. Supported: Create Data");
             }
