@@ -322,11 +322,10 @@ namespace vCards
         // Lines longer than 75 characters are folded (CRLF and a space), as vCard requires.
         private static void Line(TextWriter output, string line)
         {
-            for (int i = 0; i < line.Length; i += 74)
+            output.Write(line.Substring(0, Math.Min(75, line.Length)));
+            for (int i = 75; i < line.Length; i += 74)
             {
-                output.Write(i == 0 ? "" : "\r\n ");
-                output.Write(line.Substring(i, Math.Min(i == 0 ? 75 : 74, line.Length - i)));
-                if (i == 0) i++;
+                output.Write("\r\n " + line.Substring(i, Math.Min(74, line.Length - i)));
             }
             output.Write("\r\n");
         }
