@@ -63,7 +63,7 @@ namespace Nortavex.Connectivity.DataImport
 				m_KeyValue = m_CurrentObject.Key;
 				// Keys must be new, because only creation is supported; an empty key skips the
 				// check.
-				if (!string.IsNullOrEmpty(m_KeyValue) && m_ItemResolver.ResolveID(m_KeyValue) != null)
+				if (!string.IsNullOrEmpty(m_KeyValue) && m_ItemResolver.ResolveID(new[] { m_KeyValue }) != null)
 					throw new ArgumentException(string.Format("BOM with key [{0}] already exists. The key should be unique.", m_KeyValue));
 			}
 			else

@@ -4,8 +4,6 @@ using OblaTec.BusinessSuite;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using Portal = OblaTec.BW2Browser.Portal;
-using OblaTec.BW2Browser.Scripting;
-using Nortavex.BusinessExtensions.Business;
 using OblaTec.BW2Browser.Infos;
 
 namespace Nortavex.Connectivity.DataImport

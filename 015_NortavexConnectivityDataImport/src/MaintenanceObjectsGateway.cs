@@ -1,7 +1,5 @@
 using System;
 using Portal = OblaTec.BW2Browser.Portal;
-using Nortavex.BusinessExtensions.Business;
-using Nortavex.Shared;
 
 namespace Nortavex.Connectivity.DataImport
 {

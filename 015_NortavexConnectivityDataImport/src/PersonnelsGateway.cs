@@ -5,7 +5,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using Portal = OblaTec.BW2Browser.Portal;
-using Nortavex.BusinessExtensions.Business;
 
 namespace Nortavex.Connectivity.DataImport
 {
@@ -52,7 +51,7 @@ namespace Nortavex.Connectivity.DataImport
 			}
 			// With CreateAlways every person is new, so existing e-mail accounts are not looked up
 			// and m_EMailResolver stays null.
-			if (ImportOption != OblaTec.BW2Browser.ImportOption.CreateAlways)
+			if (ImportOption != ImportOption.CreateAlways)
 			{
 				this.m_EMailResolver = new KeyFieldTableResolver(this.m_Portal, new string[] { "EmailAccount_Item_ID", "EmailAccount_Email" });
 				this.m_EMailResolver.Initialize();

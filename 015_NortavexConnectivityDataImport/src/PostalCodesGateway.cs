@@ -2,7 +2,6 @@ using System;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using Portal = OblaTec.BW2Browser.Portal;
-using Nortavex.BusinessExtensions.Business;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Tools;
 

@@ -9,7 +9,6 @@ using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using Portal = OblaTec.BW2Browser.Portal;
 using OblaTec.BW2Browser.Tools;
-using Nortavex.BusinessExtensions.Business;
 using Nortavex.BW2Client.Extensions;
 
 namespace Nortavex.Connectivity.DataImport
@@ -136,7 +135,7 @@ namespace Nortavex.Connectivity.DataImport
 
                 try
                 {
-                    bItem = m_Portal.OpenItem(relatedBusinessItemId, BusinessItem.OpenStyle.DataWriting);
+                    bItem = m_Portal.OpenItem(relatedBusinessItemId, BusinessItem.OpenStyle.OpenForWrite);
                     // Ends validity today; the query below treats an entry as current only while
                     // ValidUntil lies after now.
                     bItem.Properties["Discount_ValidUntil"].ManagedValue = DateTime.Today;

@@ -4,18 +4,11 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Infos;
 using Portal = OblaTec.BW2Browser.Portal;
-using OblaTec.BW2Browser.Portal.BusinessLogic;
-using OblaTec.BW2Browser.Remoting.Client;
-using OblaTec.BW2Browser.Queries;
-using OblaTec.BW2Browser.Scripting;
 using OblaTec.BW2Browser.Tools;
 using System.Windows.Forms;
-using Nortavex.Shared;
 using static Nortavex.Business.Constants;
-using Nortavex.Business.Constants.DocumentDeliveryFile;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.SharedClasses;
-using Nortavex.BusinessExtensions.Business;
 
 namespace Nortavex.Connectivity.DataImport
 {

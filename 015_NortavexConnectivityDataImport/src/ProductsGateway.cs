@@ -5,7 +5,6 @@ using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BusinessExtensions;
-using Nortavex.Logging;
 
 namespace Nortavex.Connectivity.DataImport
 {

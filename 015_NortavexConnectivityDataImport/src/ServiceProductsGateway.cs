@@ -4,7 +4,6 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Browser.Infos;
 using OblaTec.BW2Browser.BusinessObjects;
 using Nortavex.BusinessExtensions;
-using Nortavex.Logging;
 
 namespace Nortavex.Connectivity.DataImport
 {
