@@ -228,7 +228,7 @@ namespace Nortavex.Connectivity.DataImport
             else if (e.Name == "Click" && sender.Name == "btnAddPartnerTypeIdentifier")
             {
                 this.AddPartnerTypeIdentifier();
-                this.Host.get_Control(PartnerTypeIdentifierGridName).RefreshData();
+                this.Host[PartnerTypeIdentifierGridName].RefreshData();
             }
         }
 
@@ -258,7 +258,7 @@ namespace Nortavex.Connectivity.DataImport
 
             prop = this.Properties.Add("Runtime_AddIdentifier_Identifier_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.BrowseGUID = Tag.Guid;
-            prop.UserValidationRuleSQL = GetIdentifierSqlWhere(Tag.Guid, Accounts.Groups.Accounts.Guid);
+            prop.UserValidationRuleSQL = GetIdentifierSqlWhere(Tag.Guid, new[] { Constants.Accounts.Groups.Accounts.Guid });
 
             prop = this.Properties.Add("Runtime_Default_FirstContact_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.BrowseGUID = "12187e99-1500-47f0-a7b2-82b425bcb075";

@@ -1027,7 +1027,7 @@ VALUES (@1, {0}, {1})", m_FormatType, projectId), externalId);
                 bItem.Properties["ProjectPersonnel_Personnel_ID"].ManagedValue = m_TeamID;
                 bItem.Properties["ProjectPersonnel_IsManager"].ManagedValue = true;
 
-                m_DBScript.AddIf(DBCondition.EQ, string.Format(sql, projectID.ResolverString(m_DBScript), m_TeamID));
+                m_DBScript.AddIf(DBCondition.Empty, string.Format(sql, projectID.ResolverString(m_DBScript), m_TeamID));
 
                 bItem.SaveAndCloseToDBScript(m_DBScript);
 
@@ -1045,7 +1045,7 @@ VALUES (@1, {0}, {1})", m_FormatType, projectId), externalId);
                 bItem.Properties["ProjectPersonnel_Personnel_ID"].ManagedValue = empId;
                 bItem.Properties["ProjectPersonnel_IsManager"].ManagedValue = true;
 
-                m_DBScript.AddIf(DBCondition.EQ, string.Format(sql, projectID.ResolverString(m_DBScript), empId));
+                m_DBScript.AddIf(DBCondition.Empty, string.Format(sql, projectID.ResolverString(m_DBScript), empId));
 
                 bItem.SaveAndCloseToDBScript(m_DBScript);
 
@@ -1690,7 +1690,7 @@ VALUES (@1, {0}, {1})", m_FormatType, contactId), externalId);
                 // Existing projects are opened and updated only for OverrideExistingData and
                 // OverrideOnlyExistingData; for any other option the method returns false with bItem
                 // still null, and the caller reports the project as ignored.
-                bItem = m_Portal.OpenItem(result, item.Boid, BusinessItem.OpenStyle.ForReading);
+                bItem = m_Portal.OpenItem(result, item.Boid, BusinessItem.OpenStyle.Normal);
                 return false;
             }
 
