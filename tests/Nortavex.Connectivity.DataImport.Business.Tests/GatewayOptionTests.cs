@@ -19,9 +19,10 @@ namespace Nortavex.Connectivity.DataImport.Business.Tests
 		}
 
 		[Fact]
-		public void Warehouse_stock_and_account_identifiers_are_imported_only_as_new_items()
+		public void Warehouse_stock_account_identifiers_product_references_and_bills_of_materials_are_imported_only_as_new_items()
 		{
-			foreach (var build in new Func<string, IGateway>[] { o => Build<WarehouseItemsGateway>(o), o => Build<AccountsIdentifiersGateway>(o) })
+			foreach (var build in new Func<string, IGateway>[] { o => Build<WarehouseItemsGateway>(o), o => Build<AccountsIdentifiersGateway>(o),
+				o => Build<ProductReferencesGateway>(o), o => Build<BillOfMaterialsGateway>(o, 1) })
 			{
 				Assert.NotNull(build("CreateAlways"));
 				foreach (var option in new[] { "IgnoreExistingData", "OverrideExistingData", "OverrideOnlyExistingData" })
@@ -30,10 +31,25 @@ namespace Nortavex.Connectivity.DataImport.Business.Tests
 		}
 
 		[Fact]
-		public void Product_relations_are_imported_one_row_per_batch()
+		public void Product_relations_and_bills_of_materials_are_imported_one_row_per_batch()
 		{
 			Assert.NotNull(Build<CustomerRelationsGateway>("OverrideExistingData", 1));
 			Assert.Throws<ArgumentException>(() => Build<SupplierRelationsGateway>("OverrideExistingData"));
+			Assert.Throws<ArgumentException>(() => Build<BillOfMaterialsGateway>("CreateAlways"));
+		}
+
+		private sealed class Personnels : PersonnelsGateway
+		{
+			public Personnels(DataImportConfig c) : base(null, c, null, null) { }
+			public void Run() => ImportItems(new XDocument());
+		}
+
+		[Fact]
+		public void Personnel_is_not_imported_without_the_password_its_users_get()
+		{
+			var config = new DataImportConfig(new XElement("Import", new XAttribute("name", "Test"), new XElement("CreateUpdateOption", "CreateAlways"),
+				new XElement("BatchSize", 1), new XElement("Gateway", new XAttribute("name", "Personnels"))));
+			Assert.Throws<ArgumentException>(() => new Personnels(config).Run());
 		}
 	
 		/// <summary>The dataImport section of the program's configuration file.</summary>
