@@ -38,7 +38,9 @@ namespace Nortavex.Connectivity.DataImport
 					return CreateItemUniqueIdFromRow(row);
 				}
 
-				RegisterItem(0, 0, null, new[] { externalKey, m_ProjectCodePrefix + externalKey });
+				// Added as a row with id 0 (not through RegisterItem, which matches all key fields).
+				m_ExistingItemsTable.Rows.Add(1);
+				m_ExistingItemsTable.SetValue(m_ExistingItemsTable.RowCount - 1, m_Fields[0], externalKey);
 			}
 
 			return result;
