@@ -95,10 +95,18 @@ Friend Module LoggedInPortal
     ''' A document as the portal opens it: its business object, id and property values.
     ''' </summary>
     Friend Function OpenedItem(ByVal boid As Long, ByVal id As Long, ParamArray values As Object()) As BusinessItem
-        Dim bi As BusinessItem = CType(FormatterServices.GetUninitializedObject(GetType(OpenedDocument)), BusinessItem)
+        Return OpenedItem(GetType(OpenedDocument), boid, id, values)
+    End Function
+
+    ''' <summary>An item of the given class as the portal opens it.</summary>
+    Friend Function OpenedItem(ByVal itemClass As Type, ByVal boid As Long, ByVal id As Long, ParamArray values As Object()) As BusinessItem
+        Dim bi As BusinessItem = CType(FormatterServices.GetUninitializedObject(itemClass), BusinessItem)
         Dim boi As Infos.BusinessObjectInfo = CType(FormatterServices.GetUninitializedObject(GetType(Infos.BusinessObjectInfo)), Infos.BusinessObjectInfo)
         GetType(Infos.StreamBasedInfo).GetField("m_ID", Flags).SetValue(boi, boid)
         SetField(bi, "_m_BusinessObjectInfo", boi)
+        Dim solution As Infos.BusinessSolutionInfo = CType(FormatterServices.GetUninitializedObject(GetType(Infos.BusinessSolutionInfo)), Infos.BusinessSolutionInfo)
+        GetType(Infos.StreamBasedInfo).GetField("m_GUID", Flags).SetValue(solution, "")
+        SetField(bi, "m_BusinessSolutionInfo", solution)
         SetField(bi, "_m_Portal", m_Portal)
         SetField(bi, "m_ID", id)
         Dim props As BusinessProperties = CType(GetType(BusinessProperties).GetConstructors(Flags).Single(Function(c) c.GetParameters().Length = 2).Invoke({m_Portal, bi}), BusinessProperties)
