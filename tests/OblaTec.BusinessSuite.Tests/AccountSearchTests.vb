@@ -1,0 +1,52 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Threading
+Imports Nortavex.Accounts.Search
+Imports OblaTec.BusinessSuite.Accounts
+Imports OblaTec.BW2Browser.Tools
+
+''' <summary>
+''' The account search dialog sends what the user typed to the search.ch directory (its stand-in
+''' on 127.0.0.1) and lists the entries found: AccountSearch with its search provider, as its
+''' Search button runs it.
+''' </summary>
+Public Class AccountSearchTests
+
+    <Fact>
+    Public Sub TheDialogsFieldsAreSearchedAndTheEntriesFoundListed()
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim port As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Using server As New SearchChStandIn.SearchChServer($"http://127.0.0.1:{port}/api/", "test-key")
+            server.Start()
+            Environment.SetEnvironmentVariable("SEARCHCH_API_URL", $"http://127.0.0.1:{port}/api/?")
+            LoggedInPortal.Begin()
+            Dim dialog = LoggedInPortal.OpenedItem(GetType(AccountSearch), 1, 0,
+                "Account_LastName", "Muster", "Account_FirstName", "Hans", "Account_PostalCode", "8001", "Account_City", "Zürich",
+                "Account_Street", "Bahnhofstrasse", "Account_HouseNumber", "12", "Account_Phone", "")
+            Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
+            GetType(AccountSearch).GetField("m_SearchProviders", flags).SetValue(dialog,
+                New Dictionary(Of String, AccountsSearchProvider) From {{"search_ch", New SearchChProvider("test-key")}})
+            Dim previous = SynchronizationContext.Current
+            SynchronizationContext.SetSynchronizationContext(New SynchronizationContext())
+            Try
+                GetType(AccountSearch).GetMethod("SetSearchSystem", flags).Invoke(dialog, {"search_ch"})
+                GetType(AccountSearch).GetMethod("SearchInternal", flags).Invoke(dialog, Nothing)
+            Finally
+                SynchronizationContext.SetSynchronizationContext(previous)
+            End Try
+            Dim found As Table = Nothing
+            For i As Integer = 1 To 300
+                found = CType(GetType(AccountSearch).GetField("m_SearchResultsTable", flags).GetValue(dialog), Table)
+                If found IsNot Nothing AndAlso found.RowCount > 0 Then Exit For
+                Thread.Sleep(100)
+            Next
+            Assert.Equal("was=Muster+Hans&wo=Bahnhofstrasse+12+8001+Z%c3%bcrich&maxnum=10&key=test-key", server.LastQuery, StringComparer.OrdinalIgnoreCase)
+            Assert.Equal(1, found.RowCount)
+            Assert.Equal({"Muster", "Bahnhofstrasse", "+41441234567", "hans.muster@example.ch"},
+                         {found.GetValue(0, "Account_LastName"), found.GetValue(0, "Account_Street"), found.GetValue(0, "Account_Phone"), found.GetValue(0, "Account_Email")})
+        End Using
+    End Sub
+End Class
