@@ -78,8 +78,10 @@ namespace GrapeCity.ActiveReports.Document
         private int next;
         internal Printer(SectionDocument owner) { this.owner = owner; }
         public string PrinterName { get => PrinterSettings.PrinterName; set => PrinterSettings.PrinterName = value; }
-        public PaperSize PaperSize { get => DefaultPageSettings.PaperSize; set => DefaultPageSettings.PaperSize = value; }
-        public PrinterSettings.PaperSizeCollection PaperSizes => PrinterSettings.PaperSizes;
+        // With no printer installed (Mono without a print system) the printer has no paper: no
+        // default size and an empty list, which the callers take as "no default printer set".
+        public PaperSize PaperSize { get { try { return DefaultPageSettings.PaperSize; } catch (InvalidPrinterException) { return null; } } set => DefaultPageSettings.PaperSize = value; }
+        public PrinterSettings.PaperSizeCollection PaperSizes { get { try { return PrinterSettings.PaperSizes; } catch (InvalidPrinterException) { return new PrinterSettings.PaperSizeCollection(new PaperSize[0]); } } }
 
         protected override void OnBeginPrint(PrintEventArgs e) { next = 0; base.OnBeginPrint(e); }
 

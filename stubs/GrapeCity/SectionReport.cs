@@ -2,6 +2,7 @@
 // loop, written from the callers in part 016. Called members only.
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using GrapeCity.ActiveReports.Data;
 using GrapeCity.ActiveReports.SectionReportModel;
 
@@ -18,7 +19,7 @@ namespace GrapeCity.ActiveReports
             public bool EOF { get; set; } = true;
         }
 
-        public List<Section> Sections { get; } = new List<Section>();
+        public SectionCollection Sections { get; } = new SectionCollection();
         public FieldCollection Fields { get; } = new FieldCollection();
         public GrapeCity.ActiveReports.Document.Section.PageSettings PageSettings { get; set; } = new GrapeCity.ActiveReports.Document.Section.PageSettings();
         public StyleSheet StyleSheet { get; } = new StyleSheet();
@@ -85,6 +86,14 @@ namespace GrapeCity.ActiveReports
             foreach (var s in Sections)
             {
                 if (s.GetType() != kind || !s.Visible) continue;
+                // A text box bound to a data field shows the field's current value, in its output
+                // format when it has one, before the section's Format handlers run.
+                foreach (var tb in s.Controls.OfType<TextBox>())
+                    if (Fields.Contains(tb.DataField))
+                    {
+                        tb.Value = Fields[tb.DataField].Value;
+                        tb.Text = tb.Value is IFormattable f && !string.IsNullOrEmpty(tb.OutputFormat) ? f.ToString(tb.OutputFormat, null) : Convert.ToString(tb.Value);
+                    }
                 s.RaiseFormat();
                 if (!s.Visible) continue;
                 s.RaiseBeforePrint();

@@ -331,6 +331,12 @@ namespace GrapeCity.ActiveReports.SectionReportModel
         public ARControl this[string name] => Find(c => string.Equals(c.Name, name, StringComparison.OrdinalIgnoreCase));
     }
 
+    /// <summary>The report's sections; the callers look a section up by its name (null when there is none).</summary>
+    public class SectionCollection : List<Section>
+    {
+        public Section this[string name] => Find(s => string.Equals(s.Name, name, StringComparison.OrdinalIgnoreCase));
+    }
+
     /// <summary>A band of the report; raises Format, BeforePrint and AfterPrint each time it is laid out.</summary>
     public abstract class Section
     {

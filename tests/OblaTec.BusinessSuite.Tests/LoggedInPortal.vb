@@ -108,6 +108,7 @@ Friend Module LoggedInPortal
         GetType(Infos.StreamBasedInfo).GetField("m_GUID", Flags).SetValue(solution, "")
         SetField(bi, "m_BusinessSolutionInfo", solution)
         SetField(bi, "_m_Portal", m_Portal)
+        SetField(bi, "_m_App", m_Portal.Application)
         SetField(bi, "m_ID", id)
         Dim props As BusinessProperties = CType(GetType(BusinessProperties).GetConstructors(Flags).Single(Function(c) c.GetParameters().Length = 2).Invoke({m_Portal, bi}), BusinessProperties)
         SetField(bi, "_m_Properties", props)
@@ -119,6 +120,56 @@ Friend Module LoggedInPortal
             SetField(props.Add(CStr(values(i)), dt), "m_Value", v)
         Next
         Return bi
+    End Function
+
+    ''' <summary>
+    ''' An item in the portal's item cache, of a business object whose cached properties are the names
+    ''' given (the cache loaded at login holds these).
+    ''' </summary>
+    Friend Sub Cached(ByVal boGuid As String, ByVal boid As Long, ByVal id As Long, ByVal guid As String, ParamArray nameValues As String())
+        Dim infos As Object = Portal().ConfigurationInfo.BusinessObjectInfos
+        Dim boi As Infos.BusinessObjectInfo
+        If Portal().ConfigurationInfo.BusinessObjectInfos.Exists(boid) Then
+            boi = Portal().ConfigurationInfo.BusinessObjectInfos(boid)
+        Else
+            boi = CType(FormatterServices.GetUninitializedObject(GetType(Infos.BusinessObjectInfo)), Infos.BusinessObjectInfo)
+            SetField(boi, "m_ID", boid)
+            SetField(boi, "m_GUID", boGuid)
+            SetField(boi, "m_Infos", infos)
+            SetField(boi, "m_CachedSolutionGUIDIndex", -1)
+            SetField(boi, "m_Groups", New String() {})
+            SetField(boi, "m_CacheDefaultFormatMedium", "[{" & nameValues(0) & "}]")
+            SetField(boi, "m_CachedFormatCodes", New Dictionary(Of String, Object())(StringComparer.InvariantCultureIgnoreCase))
+            Dim propType As Type = GetType(Infos.BusinessObjectInfo).GetNestedType("CachedPropertyInfo", Flags)
+            Dim props As Array = Array.CreateInstance(propType, nameValues.Length \ 2)
+            For i As Integer = 0 To props.Length - 1
+                props.SetValue(FormatterServices.PopulateObjectMembers(Activator.CreateInstance(propType), {propType.GetField("Name", Flags)}, {nameValues(i * 2)}), i)
+            Next
+            SetField(boi, "m_CachedProperties", props)
+            Dim items As Array = CType(GetField(infos, "m_Items"), Array)
+            Dim grown As Array = Array.CreateInstance(items.GetType().GetElementType(), items.Length + 1)
+            Array.Copy(items, grown, items.Length)
+            grown.SetValue(boi, items.Length)
+            SetField(infos, "m_Items", grown)
+            CType(GetField(infos, "m_IDs"), Hashtable)(boid) = items.Length
+            CType(GetField(infos, "m_GUIDs"), Hashtable)(boGuid) = items.Length
+        End If
+        Dim cache As Cache = Portal().Cache
+        Dim itemType As Type = GetType(Cache).GetNestedType("CacheItem", Flags)
+        ' A boxed structure is copied when passed on, so its fields are filled in one call.
+        Dim ci As Object = FormatterServices.PopulateObjectMembers(Activator.CreateInstance(itemType),
+            {"ID", "BOID", "GUID", "Values"}.Select(Function(n) CType(itemType.GetField(n), MemberInfo)).ToArray(),
+            {id, boid, guid, Enumerable.Range(0, nameValues.Length \ 2).Select(Function(i) nameValues(i * 2 + 1)).ToArray()})
+        CType(GetField(cache, "m_IDs"), Hashtable)(id) = ci
+        CType(GetField(cache, "m_GUIDs"), Hashtable)(guid) = id
+    End Sub
+
+    Private Function GetField(ByVal target As Object, ByVal name As String) As Object
+        Dim t As Type = target.GetType()
+        Do Until t Is Nothing OrElse t.GetField(name, Flags Or BindingFlags.DeclaredOnly) IsNot Nothing
+            t = t.BaseType
+        Loop
+        Return t.GetField(name, Flags Or BindingFlags.DeclaredOnly).GetValue(target)
     End Function
 
     Private Class OpenedDocument
