@@ -12,6 +12,17 @@ Public Class PaymentOrderTests
 
     Private Const InvoiceBoid As Long = 1021, Released As Long = 81, InProcess As Long = 82, InPaymentOrder As Long = 83, Complete As Long = 84, Iso20022 As Long = 85
 
+    ''' <summary>Exposes the grouping of the payment lines into orders.</summary>
+    Private Class Grouping
+        Inherits PaymentOrderBuilder
+        Sub New()
+            MyBase.New("Purchase", LoggedInPortal.OpenedItem(1, 0))
+        End Sub
+        Function Orders(ParamArray lines As PaymentOrderLineData()) As List(Of List(Of Long))
+            Return GetPaymentOrderDocumentsGrouped(lines.ToDictionary(Function(l) l.Id))
+        End Function
+    End Class
+
     Private Shared Function Builder() As PaymentOrderBuilder
         LoggedInPortal.Begin()
         LoggedInPortal.Known(Constants.Purchase.Objects.Invoice.Guid, InvoiceBoid)
@@ -60,6 +71,17 @@ Public Class PaymentOrderTests
         Invoices((1, 5, Released, 10, Iso20022))
         LoggedInPortal.Answers(0).Value.SetValue(0, "PurchaseDocument_Invoice_Status_Dimension_ID", InPaymentOrder)
         Assert.Equal("DocumentWithStatusDTAerfasst", Assert.Throws(Of LocalizableException)(Sub() b.CreatePaymentOrderLineData(Pay(1))).LocalizableMessage.TranslationKey)
+    End Sub
+
+    <Fact>
+    Public Sub OneOrderPerBankAccountAndCurrency()
+        Builder()
+        Dim line = Function(id As Long, bank As Long, currency As Long, days As Integer, fileType As Long)
+                       Return New PaymentOrderLineData(id, InvoiceBoid, 98D, 0D, currency, bank, 500, CStr(id), Date.Today.AddDays(days), 98D, 0D, 10) With {.PaymentFileType = fileType}
+                   End Function
+        ' ISO 20022 files take payments of several dates; a line without file type joins no order.
+        Dim orders = New Grouping().Orders(line(1, 7, 1, 0, Iso20022), line(2, 7, 1, 3, Iso20022), line(3, 8, 1, 0, Iso20022), line(4, 7, 2, 0, Iso20022), line(5, 7, 1, 0, 0))
+        Assert.Equal({({1L, 2L}), ({3L}), ({4L})}, orders.Select(Function(o) o.ToArray()).ToArray())
     End Sub
 
     <Fact>
