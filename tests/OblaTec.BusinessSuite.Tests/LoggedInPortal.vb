@@ -71,7 +71,7 @@ Friend Module LoggedInPortal
         Dim names As String() = columns.Split(","c).Select(Function(c) c.Trim()).ToArray()
         Dim t As New Table()
         For i As Integer = 0 To names.Length - 1
-            t.Columns.Add(names(i), TypeOf_(values, i, names.Length))
+            t.Columns.Add(names(i), ColumnType(If(values.Length > i, values(i), Nothing)))
         Next
         For r As Integer = 0 To values.Length \ names.Length - 1
             t.Rows.Add(1)
@@ -82,8 +82,7 @@ Friend Module LoggedInPortal
         Answers.Add(New KeyValuePair(Of String, Table)(statementPart, t))
     End Sub
 
-    Private Function TypeOf_(ByVal values As Object(), ByVal col As Integer, ByVal width As Integer) As DataTypeEnum
-        Dim v As Object = If(values.Length > col, values(col), Nothing)
+    Private Function ColumnType(ByVal v As Object) As DataTypeEnum
         If TypeOf v Is Long OrElse TypeOf v Is Integer Then Return DataTypeEnum.tLong
         If TypeOf v Is Decimal Then Return DataTypeEnum.tDecimal
         If TypeOf v Is Boolean Then Return DataTypeEnum.tBoolean
@@ -102,10 +101,10 @@ Friend Module LoggedInPortal
     Friend Function OpenedItem(ByVal itemClass As Type, ByVal boid As Long, ByVal id As Long, ParamArray values As Object()) As BusinessItem
         Dim bi As BusinessItem = CType(FormatterServices.GetUninitializedObject(itemClass), BusinessItem)
         Dim boi As Infos.BusinessObjectInfo = CType(FormatterServices.GetUninitializedObject(GetType(Infos.BusinessObjectInfo)), Infos.BusinessObjectInfo)
-        GetType(Infos.StreamBasedInfo).GetField("m_ID", Flags).SetValue(boi, boid)
+        SetField(boi, "m_ID", boid)
         SetField(bi, "_m_BusinessObjectInfo", boi)
         Dim solution As Infos.BusinessSolutionInfo = CType(FormatterServices.GetUninitializedObject(GetType(Infos.BusinessSolutionInfo)), Infos.BusinessSolutionInfo)
-        GetType(Infos.StreamBasedInfo).GetField("m_GUID", Flags).SetValue(solution, "")
+        SetField(solution, "m_GUID", "")
         SetField(bi, "m_BusinessSolutionInfo", solution)
         SetField(bi, "_m_Portal", m_Portal)
         SetField(bi, "_m_App", m_Portal.Application)
@@ -128,11 +127,8 @@ Friend Module LoggedInPortal
     ''' </summary>
     Friend Sub Cached(ByVal boGuid As String, ByVal boid As Long, ByVal id As Long, ByVal guid As String, ParamArray nameValues As String())
         Dim infos As Object = Portal().ConfigurationInfo.BusinessObjectInfos
-        Dim boi As Infos.BusinessObjectInfo
-        If Portal().ConfigurationInfo.BusinessObjectInfos.Exists(boid) Then
-            boi = Portal().ConfigurationInfo.BusinessObjectInfos(boid)
-        Else
-            boi = CType(FormatterServices.GetUninitializedObject(GetType(Infos.BusinessObjectInfo)), Infos.BusinessObjectInfo)
+        If Not Portal().ConfigurationInfo.BusinessObjectInfos.Exists(boid) Then
+            Dim boi = CType(FormatterServices.GetUninitializedObject(GetType(Infos.BusinessObjectInfo)), Infos.BusinessObjectInfo)
             SetField(boi, "m_ID", boid)
             SetField(boi, "m_GUID", boGuid)
             SetField(boi, "m_Infos", infos)
