@@ -44,6 +44,8 @@ Friend Module LoggedInPortal
             SetField(p, "m_ConnectionType", GetType(Database))
             SetField(app, "m_portal", p)
             Nortavex.ContainerFactory.RegisterInstance(Of Portal)(Function(x) p)
+            ' As the client's start registers it (part 011's Startup).
+            Nortavex.ContainerFactory.Register(Of Nortavex.BW2Client.Extensions.Services.BusinessItemTextService, IBusinessItemTextService)()
             m_Portal = p
         End If
         Return m_Portal
