@@ -51,13 +51,15 @@ namespace Nortavex.Connectivity.DataImport
 				"FROM terpProjectsAccounts LEFT JOIN terpDimensions ON Dimension_ID = ProjectAccount_Type_Dimension_ID WHERE ProjectAccount_Project_ID = " + projectId);
 			for (int i = 0; i < t.RowCount; i++)
 			{
+				// A row with no contact reads as null or 0.
 				object contact = t.GetValue(i, 2);
+				long contactId = contact == null || contact is DBNull ? 0 : Convert.ToInt64(contact);
 				m_Accounts.Add(new ProjectAccount
 				{
 					Id = Convert.ToInt64(t.GetValue(i, 0)),
 					AccountKey = Convert.ToString(t.GetValue(i, 1)),
 					AccountID = Convert.ToInt64(t.GetValue(i, 1)),
-					ContactID = contact == null || contact is DBNull ? null : (object)Convert.ToInt64(contact),
+					ContactID = contactId == 0 ? null : (object)contactId,
 					AccountTypeCode = Convert.ToString(t.GetValue(i, 3))
 				});
 			}
