@@ -5,18 +5,12 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
     using System.Linq;
 
     using OblaTec.BW2Browser;
-    using OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
+    using static OblaTec.BW2Browser.BusinessObjects.BusinessProperty;
     using OblaTec.BW2Browser.Forms;
     using OblaTec.BW2Browser.Tools;
     using OblaTec.BusinessSuite;
 
-    using Nortavex.Business.Constants.Accounts;
-    using Nortavex.Business.Constants.Activities;
-    using Nortavex.Business.Constants.Common;
-    using Nortavex.Business.Constants.CustomerServices;
-    using Nortavex.Business.Constants.Organization;
-    using Nortavex.Business.Constants.Products;
-    using Nortavex.Business.Constants.Projects;
+    using static Nortavex.Business.Constants;
     using Nortavex.Controls.Calendar;
     using Nortavex.Utils;
 
@@ -64,15 +58,15 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
 
             // Each reference property starts at 0, meaning no selection. ImportAppointments treats
             // 0 as missing for the team and project checks.
-            Properties.Add(AccountPropertyName, BusinessPropertyDataTypeEnum.GuidObject, Accounts.Groups.Accounts.Guid, "", 0);
-            Properties.Add(ContactPropertyName, BusinessPropertyDataTypeEnum.GuidObject, Accounts.Groups.Contacts.Guid, "", 0);
-            Properties.Add(PersonalContactPropertyName, BusinessPropertyDataTypeEnum.GuidObject, Accounts.Objects.PrivateContact.Guid, "", 0);
-            Properties.Add(ProjectPropertyName, BusinessPropertyDataTypeEnum.GuidObject, Projects.Groups.Projects.Guid, "", 0);
-            Properties.Add(ProjectTaskPropertyName, BusinessPropertyDataTypeEnum.GuidObject, Projects.Groups.WorkPackages.Guid, "", 0);
-            Properties.Add(AppointmentTypePropertyName, BusinessPropertyDataTypeEnum.GuidObject, Activities.Objects.AppointmentType.Guid, "", 0);
-            Properties.Add(SecurityPropertyName, BusinessPropertyDataTypeEnum.GuidObject, Common.Objects.Security.Guid, "", 0);
-            Properties.Add(ResponsibleEmployeePropertyName, BusinessPropertyDataTypeEnum.GuidObject, Organization.Groups.Employees.Guid, "", 0);
-            Properties.Add(ResponsibleTeamPropertyName, BusinessPropertyDataTypeEnum.GuidObject, Organization.Objects.Team.Guid, "", 0);
+            Properties.Add(AccountPropertyName, BusinessPropertyDataTypeEnum.tID, Accounts.Groups.Accounts.Guid, "", 0);
+            Properties.Add(ContactPropertyName, BusinessPropertyDataTypeEnum.tID, Accounts.Groups.Contacts.Guid, "", 0);
+            Properties.Add(PersonalContactPropertyName, BusinessPropertyDataTypeEnum.tID, Accounts.Objects.PrivateContact.Guid, "", 0);
+            Properties.Add(ProjectPropertyName, BusinessPropertyDataTypeEnum.tID, Projects.Groups.Projects.Guid, "", 0);
+            Properties.Add(ProjectTaskPropertyName, BusinessPropertyDataTypeEnum.tID, Projects.Groups.WorkPackages.Guid, "", 0);
+            Properties.Add(AppointmentTypePropertyName, BusinessPropertyDataTypeEnum.tID, Activities.Objects.AppointmentType.Guid, "", 0);
+            Properties.Add(SecurityPropertyName, BusinessPropertyDataTypeEnum.tID, Common.Objects.Security.Guid, "", 0);
+            Properties.Add(ResponsibleEmployeePropertyName, BusinessPropertyDataTypeEnum.tID, Organization.Groups.Employees.Guid, "", 0);
+            Properties.Add(ResponsibleTeamPropertyName, BusinessPropertyDataTypeEnum.tID, Organization.Objects.Team.Guid, "", 0);
         }
 
         /// <summary>
@@ -85,13 +79,13 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
             // The controls are looked up by the same names used later in ImportAppointments. A
             // missing or differently typed control leaves the field null and fails on the next
             // line.
-            this.listTags = this.Host.get_Control(TagsPropertyName) as List;
+            this.listTags = this.Host[TagsPropertyName] as List;
             this.listTags.OnAddItem += this.ListTagsControl_OnAddItem;
             this.listTags.AfterRemoveItem += this.ListTagsControl_AfterRemoveItem;
             listTags.ShowUpDown = false;
             listTags.MenuItem.FindMenuItem("Add").PictureID = "AdmIdentifier";
 
-            this.listAdditionalRelations = this.Host.get_Control(AdditionalRelationsPropertyName) as List;
+            this.listAdditionalRelations = this.Host[AdditionalRelationsPropertyName] as List;
             this.listAdditionalRelations.OnAddItem += this.ListAdditionalRelationsControl_OnAddItem;
             this.listAdditionalRelations.AfterRemoveItem += this.ListAdditionalRelationsControl_AfterRemoveItem;
             listAdditionalRelations.ShowUpDown = false;
@@ -114,13 +108,13 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
             };
             this.AddToolbarMenuItems(listAdditionalRelations, additionalRelationsMenuActions.Keys);
 
-            this.listAdditionalParticipants = this.Host.get_Control(AdditionalParticipantsPropertyName) as List;
+            this.listAdditionalParticipants = this.Host[AdditionalParticipantsPropertyName] as List;
             this.listAdditionalParticipants.OnAddItem += this.ListAdditionalParticipantsControl_OnAddItem;
             this.listAdditionalParticipants.AfterRemoveItem += this.ListAdditionalParticipantsControl_AfterRemoveItem;
             listAdditionalParticipants.ShowUpDown = false;
             listAdditionalParticipants.MenuItem.FindMenuItem("Add").PictureID = "AdmEmployee";
 
-            this.listExternalParticipants = this.Host.get_Control(ExternalParticipantsPropertyName) as List;
+            this.listExternalParticipants = this.Host[ExternalParticipantsPropertyName] as List;
             this.listExternalParticipants.OnAddItem += this.ListExternalParticipantsControl_OnAddItem;
             this.listExternalParticipants.AfterRemoveItem += this.ListExternalParticipantsControl_AfterRemoveItem;
             this.listExternalParticipants.ShowUpDown = false;
@@ -148,7 +142,7 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
             externalParticipantsDropDownMenu.SelectedItem = externalParticipantsDropDownMenu.DropDownItems[0];
             externalParticipantsDropDownMenu.ButtonItem = externalParticipantsDropDownMenu.DropDownItems[0];
 
-            this.listRessources = this.Host.get_Control(RessourcesPropertyName) as List;
+            this.listRessources = this.Host[RessourcesPropertyName] as List;
             this.listRessources.OnAddItem += this.ListRessourcesControl_OnAddItem;
             this.listRessources.AfterRemoveItem += this.ListRessourcesControl_AfterRemoveItem;
             listRessources.ShowUpDown = false;
@@ -281,7 +275,7 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
                     return this.BrowseMultiSelect(
                         Common.Objects.Tag.Guid,
                         "Dimension_ID NOT IN (0" + string.Concat(listedIds.Select(id => ", " + id)) + ")"
-                        + " AND " + GetIdentifierSqlWhere(Common.Objects.Tag.Guid, Activities.Groups.Appointments.Guid),
+                        + " AND " + GetIdentifierSqlWhere(Common.Objects.Tag.Guid, new[] { Activities.Groups.Appointments.Guid }),
                         null,
                         ref button,
                         null);
@@ -384,7 +378,7 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
         /// </summary>
         private void BrowseForListItems(List l, System.Func<IEnumerable<long>, IEnumerable<long>> browse)
         {
-            var items = l.List;
+            var items = l.abf;
 
             var listedIds = new List<long>();
 
@@ -414,9 +408,9 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
         /// </summary>
         private void SelectFirst(List l)
         {
-            if (l.List.Count > 0)
+            if (l.abf.Count > 0)
             {
-                l.List[0].Selected = true;
+                l.abf[0].Selected = true;
             }
         }
 
@@ -473,11 +467,11 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
                         Security = Properties[SecurityPropertyName].ValueAsInt64,
                         ResponsibleEmployee = Properties[ResponsibleEmployeePropertyName].ValueAsInt64,
                         ResponsibleTeam = Properties[ResponsibleTeamPropertyName].ValueAsInt64,
-                        Tags = this.GetListItemIds(Host.get_Control(TagsPropertyName) as List).ToList(),
-                        AdditionalRelations = this.GetListItemIds(Host.get_Control(AdditionalRelationsPropertyName) as List).ToList(),
-                        AdditionalParticipants = this.GetListItemIds(Host.get_Control(AdditionalParticipantsPropertyName) as List).ToList(),
-                        ExternalParticipants = this.GetListItemIds(Host.get_Control(ExternalParticipantsPropertyName) as List).ToList(),
-                        Ressources = this.GetListItemIds(Host.get_Control(RessourcesPropertyName) as List).ToList()
+                        Tags = this.GetListItemIds(Host[TagsPropertyName] as List).ToList(),
+                        AdditionalRelations = this.GetListItemIds(Host[AdditionalRelationsPropertyName] as List).ToList(),
+                        AdditionalParticipants = this.GetListItemIds(Host[AdditionalParticipantsPropertyName] as List).ToList(),
+                        ExternalParticipants = this.GetListItemIds(Host[ExternalParticipantsPropertyName] as List).ToList(),
+                        Ressources = this.GetListItemIds(Host[RessourcesPropertyName] as List).ToList()
                     },
                     Portal);
 
@@ -510,9 +504,9 @@ namespace Nortavex.Connectivity.Calendar.AppointmentImporter
         /// </summary>
         private IEnumerable<long> GetListItemIds(List list)
         {
-            for (var i = 0; i < list.List.Count; i++)
+            for (var i = 0; i < list.abf.Count; i++)
             {
-                yield return System.Convert.ToInt64(list.List[i].Key);
+                yield return System.Convert.ToInt64(list.abf[i].Key);
             }
         }
 

@@ -34,9 +34,9 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 		/// These are read again from the control on every access, so they always reflect the
 		/// current list contents.
 		/// </summary>
-		private IEnumerable<long> PersonnelIds => GetListItemIds(Host.get_Control(PersonnelsPropertyName) as List);
+		private IEnumerable<long> PersonnelIds => GetListItemIds(Host[PersonnelsPropertyName] as List);
 
-		private IEnumerable<long> TeamIds => GetListItemIds(Host.get_Control(TeamsPropertyName) as List);
+		private IEnumerable<long> TeamIds => GetListItemIds(Host[TeamsPropertyName] as List);
 
 		private List listTeams;
 
@@ -48,8 +48,8 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 		protected override void OnCreate()
 		{
 			base.OnCreate();
-			Properties.Add(DateStartPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Single, 0);
-			Properties.Add(DateEndPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.DateTime, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.Single, 0);
+			Properties.Add(DateStartPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
+			Properties.Add(DateEndPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tDate, true, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
 		}
 
 		protected override void OnLayout()
@@ -57,11 +57,11 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 			base.OnLayout();
 
 			// The as-casts mean a missing control gives null, and subscribing on null then throws.
-			listTeams = Host.get_Control(TeamsPropertyName) as List;
+			listTeams = Host[TeamsPropertyName] as List;
 			listTeams.OnAddItem += ListTeamsControl_OnAddItem;
 			listTeams.AfterRemoveItem += ListTeamsControl_AfterRemoveItem;
 
-			listPersonnels = Host.get_Control(PersonnelsPropertyName) as List;
+			listPersonnels = Host[PersonnelsPropertyName] as List;
 			listPersonnels.OnAddItem += ListPersonnelsControl_OnAddItem;
 			listPersonnels.AfterRemoveItem += ListPersonnelsControl_AfterRemoveItem;
 		}
@@ -129,7 +129,7 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 		/// </summary>
 		private void BrowseForListItems(List l, Func<IEnumerable<long>, IEnumerable<long>> browse)
 		{
-			var items = l.List;
+			var items = l.abf;
 			var listedIds = new List<long>();
 
 			for (var i = 0; i <= items.Count - 1; i++)
@@ -151,9 +151,9 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 
 		private void SelectFirst(List l)
 		{
-			if (l.List.Count > 0)
+			if (l.abf.Count > 0)
 			{
-				l.List[0].Selected = true;
+				l.abf[0].Selected = true;
 			}
 		}
 
@@ -163,19 +163,19 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 			// ordinary input mistakes.
 			if (DateStart == default(DateTime) || DateEnd == default(DateTime))
 			{
-				MsgBox("StartOrEndDateIsEmpty", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK);
+				MsgBox("StartOrEndDateIsEmpty", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly);
 				return;
 			}
 
 			if (DateStart > DateEnd)
 			{
-				MsgBox("EndDateEarlierThanStartDate", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK);
+				MsgBox("EndDateEarlierThanStartDate", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly);
 				return;
 			}
 
 			if (!TeamIds.Any() && !PersonnelIds.Any())
 			{
-				MsgBox("PersonnelAndTeamAreEmpty", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK);
+				MsgBox("PersonnelAndTeamAreEmpty", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly);
 				return;
 			}
 
@@ -206,20 +206,20 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 				successfulAppointmentExport.SetString("path", Path.GetDirectoryName(filePath));
 				successfulAppointmentExport.SetInt32("exported", result);
 				this.MsgBox(LocalizableMessageTranslator.Translate(successfulAppointmentExport),
-					"Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK);
+					"Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly);
 			}
 			catch (Exception ex)
 			{
 				TraceSourceExtensions.Error1(Trace, ex, "Failed to export calendar.");
-				MsgBox("ExportAppointmentError", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OK);
+				MsgBox("ExportAppointmentError", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly);
 			}
 		}
 
 		private IEnumerable<long> GetListItemIds(List list)
 		{
-			for (int i = 0; i < list.List.Count; i++)
+			for (int i = 0; i < list.abf.Count; i++)
 			{
-				yield return Convert.ToInt64(list.List[i].Key);
+				yield return Convert.ToInt64(list.abf[i].Key);
 			}
 		}
 	}

@@ -59,7 +59,7 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 			this.StartDate = appointment.StartDate;
 			this.EndDate = appointment.EndDate;
 			this.Location = appointment.Location;
-			this.Description = FormattedTextConverter.ConvertRtfToPlainText(
+			this.Description = Nortavex.Controls.FormattedTextConverter.ConvertRtfToPlainText(
 					appointment.Properties["Activity_Remarks"].ValueAsString, false);
 
 			this.Classification = this.GetClassification(appointment.Properties["Activity_Private_Dimension_ID"].ValueAsInt64);
@@ -88,7 +88,7 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 			this.StartDate = (DateTime)table.GetValue(rowIndex, "Activity_DateStart");
 			this.EndDate = (DateTime)table.GetValue(rowIndex, "Activity_DateEnd");
 			this.Location = table.GetValue(rowIndex, "Activity_Location").ToString();
-			this.Description = FormattedTextConverter.ConvertRtfToPlainText(table.GetValue(rowIndex, "Activity_Remarks").ToString(), false);
+			this.Description = Nortavex.Controls.FormattedTextConverter.ConvertRtfToPlainText(table.GetValue(rowIndex, "Activity_Remarks").ToString(), false);
 			// Convert.ToInt64 turns a DBNull column into an exception, not 0.
 			this.Classification = this.GetClassification(Convert.ToInt64(table.GetValue(rowIndex, "Activity_Private_Dimension_ID")));
 			this.Priority = this.GetPriority(Convert.ToInt64(table.GetValue(rowIndex, "Activity_Priority_Dimension_ID")));
