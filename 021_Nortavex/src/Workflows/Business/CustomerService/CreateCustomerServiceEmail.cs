@@ -8,6 +8,7 @@ using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Infos;
 
 using OblaTec.BusinessSuite.Cases;
+using Nortavex.ObjectModel;
 using Nortavex.Business.Activities.Generation;
 using Nortavex.Business.Activities.Generation.Generators;
 using Nortavex.Business.Activities.Generation.GenerationStates;
@@ -55,7 +56,7 @@ namespace Nortavex.Workflows.Business.CustomerService
             CustomerServiceEmailGenerationState genState = new CustomerServiceEmailGenerationState(biCase, emailTo);
 
             GenerateEmail generateObject = new GenerateEmail();
-            EmailTemplate template = emailSelector.GetTemplate(genState.LanguageId);
+            EmailTemplate template = (EmailTemplate)emailSelector.GetTemplate(genState.LanguageId);
 
             Guid guid = context.WorkflowInstanceId;
             ItemUniqueId instanceId = WorkflowCreator.CurrentInstance.GetInstanceID(guid);
@@ -94,7 +95,7 @@ namespace Nortavex.Workflows.Business.CustomerService
             bool autoCloseCase = caseObject == null;
             if (autoCloseCase)
             {
-                caseObject = Portal.CurrentInstance.OpenItem(this.CaseId.Get(context), BusinessItem.OpenStyle.OpenStyleNormal);
+                caseObject = Portal.CurrentInstance.OpenItem(this.CaseId.Get(context), BusinessItem.OpenStyle.Normal);
             }
 
             try

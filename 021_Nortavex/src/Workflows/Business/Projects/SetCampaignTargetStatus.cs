@@ -6,7 +6,6 @@ using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
 using OblaTec.BW2Browser.Database;
 using Nortavex.Workflows.Controls;
-using Nortavex.Shared.Classes;
 namespace Nortavex.Workflows.Business.Projects
 {
     /// <summary>
