@@ -5,7 +5,6 @@ using MailBee.Mime;
 using Ical.Net;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
-using OblaTec.BW2Browser.BusinessObjects.Extensions;
 using Nortavex.Diagnostics;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.Business.CRM.Activity;

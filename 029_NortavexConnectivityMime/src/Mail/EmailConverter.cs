@@ -296,7 +296,7 @@ namespace Nortavex.Connectivity.Mime.Mail
 			Email email = null;
 			try
 			{
-				email = portal.OpenItem(primeEmailId, BusinessItem.OpenStyle.View, (BusinessObjectInfo)null) as Email;
+				email = portal.OpenItem(primeEmailId, BusinessItem.OpenStyle.OpenReadOnly, (BusinessObjectInfo)null) as Email;
 				return ((IMailBeeConverter)this).ConvertToMailMessage(email);
 			}
 			finally
@@ -698,7 +698,7 @@ namespace Nortavex.Connectivity.Mime.Mail
 			}
 
 			// Prefixes are removed from the thread id with the portal's rules before it is stored.
-			value = StringFunctions.RemovePrefixes(biEmail.Portal, value);
+			value = OblaTec.BusinessSuite.Common.StringFunctions.RemovePrefixes(biEmail.Portal, value);
 
 			biEmail.Properties["Activity_TID"].TruncateAndAssign(value, "...");
 		}
@@ -1101,7 +1101,7 @@ namespace Nortavex.Connectivity.Mime.Mail
 						// Only the last RTF part extracted from the first TNEF attachment that
 						// yields any is used.
 						var attachment = atts[atts.Count - 1];
-						return FormattedTextConverter.ConvertToHtml(MailBee.Global.DefaultEncoding.GetString(attachment.GetData()));
+						return Nortavex.Controls.FormattedTextConverter.ConvertToHtml(MailBee.Global.DefaultEncoding.GetString(attachment.GetData()));
 					}
 				}
 			}

@@ -18,7 +18,7 @@ namespace Nortavex.Connectivity.Mime.iCal
     using Ical.Net.CalendarComponents;
     using Ical.Net.Collections;
     using Ical.Net.Serialization;
-    using Nortavex.Business.Constants;
+    using static Nortavex.Business.Constants;
 
     /// <summary>
     /// Class that converts <see cref="CalendarEmail"/> objects to and from iCalendar objects <see cref="Ical.Net.Calendar"/>. 
@@ -86,15 +86,20 @@ namespace Nortavex.Connectivity.Mime.iCal
 
             // The local wall time is tagged with the local time zone id and converted to UTC, so
             // the serialized start carries no zone offset.
-            calendarEvent.Start = new CalDateTime(new CalDateTime(evtStart, localTimeZone.TzId).AsUtc);
-            calendarEvent.End = new CalDateTime(new CalDateTime(evtEnd, localTimeZone.TzId).AsUtc);
-            calendarEvent.IsAllDay = isAllDay;
+            calendarEvent.Start = ToUtc(evtStart, localTimeZone.TzId);
+            calendarEvent.End = ToUtc(evtEnd, localTimeZone.TzId);
+            if (isAllDay)
+            {
+                // An all-day event is written with dates only (no time of day).
+                calendarEvent.Start = new CalDateTime(value: evtStart, tzId: null, hasTime: false);
+                calendarEvent.End = new CalDateTime(value: evtEnd, tzId: null, hasTime: false);
+            }
 
             // A missing start or end comes through as DateTime.MinValue; subtracting it would give
             // a meaningless span, so Duration is only set when both are present.
             if (evtStart != DateTime.MinValue && evtEnd != DateTime.MinValue)
             {
-                calendarEvent.Duration = evtEnd - evtStart;
+                calendarEvent.Duration = Duration.FromTimeSpanExact(evtEnd - evtStart);
             }
 
             var status = email.Properties["CalendarMail_Status"].ValueAsString;
@@ -151,10 +156,20 @@ namespace Nortavex.Connectivity.Mime.iCal
             DateTime recurrenceId = email.Properties["CalendarMail_RecurrenceId"].ValueAsDateTime;
             if (recurrenceId != DateTime.MinValue)
             {
-                calendarEvent.RecurrenceId = new CalDateTime(new CalDateTime(recurrenceId, localTimeZone.TzId).AsUtc);
+                calendarEvent.RecurrenceId = ToUtc(recurrenceId, localTimeZone.TzId);
             }
 
             return calendar;
+        }
+
+        /// <summary>
+        /// The local wall time <paramref name="value"/> of the zone <paramref name="tzId"/> as a UTC
+        /// date-time. Ical.Net's constructors are called by parameter name: its date-only overloads
+        /// name a type of Portable.System.DateTimeOnly, which is not referenced here.
+        /// </summary>
+        private static CalDateTime ToUtc(DateTime value, string tzId)
+        {
+            return new CalDateTime(value: new CalDateTime(value: value, tzId: tzId, hasTime: true).AsUtc, tzId: CalDateTime.UtcTzId, hasTime: true);
         }
 
         private static IReadOnlyList<RecurrencePattern> ConvertToRecurrencePatterns(Nortavex.Business.Recurrence.Recurrence recurrence)
@@ -205,7 +220,7 @@ namespace Nortavex.Connectivity.Mime.iCal
             // date is written.
             if (recurrence.EndDate.HasValue)
             {
-                rule.Until = recurrence.EndDate.Value;
+                rule.Until = new CalDateTime(value: recurrence.EndDate.Value, tzId: null, hasTime: true);
             }
             else if (recurrence.NumberOfOccurrences.HasValue)
             {
@@ -222,9 +237,9 @@ namespace Nortavex.Connectivity.Mime.iCal
                 return null;
             }
 
-            // Rules with no frequency are dropped before counting, so they neither trigger the
+            // Rules with no valid frequency are dropped before counting, so they neither trigger the
             // multiple-rule error nor get picked as the rule.
-            patterns = patterns.Where(x => x.Frequency != FrequencyType.None).ToList();
+            patterns = patterns.Where(x => Enum.IsDefined(typeof(FrequencyType), x.Frequency)).ToList();
 
             if (patterns.Count > 1)
             {
@@ -237,8 +252,8 @@ namespace Nortavex.Connectivity.Mime.iCal
             // A count of zero or less means no COUNT was given, so it is treated as absent.
             int? occurences = pattern.Count > 0 ? pattern.Count : (int?)null;
             DateTime start = eventStartDate.Date;
-            // An UNTIL equal to DateTime.MinValue means the rule has no end date.
-            DateTime? end = pattern.Until == DateTime.MinValue ? (DateTime?)null : pattern.Until.Date;
+            // A rule without UNTIL has no end date.
+            DateTime? end = pattern.Until == null ? (DateTime?)null : pattern.Until.Value.Date;
             int interval = pattern.Interval;
             // Only the time of day of the event start and end is kept; the dates come from the
             // rule start and the recurrence limits.
