@@ -4,9 +4,7 @@ using System.Linq;
 using Nortavex.Business.CRM.Activity;
 using Nortavex.Business.CRM.Activity.Appointments;
 using Nortavex.Connector.Portal.Enums;
-using Nortavex.Connector.Portal.Session;
 using static Nortavex.Business.Constants.Activities;
-using ActivitySource = OblaTec.BusinessSuite.Activities.Export.ActivitySource;
 
 namespace Nortavex.Connector.Portal
 {
@@ -74,7 +72,7 @@ namespace Nortavex.Connector.Portal
         public bool IsMeeting => this.meetingData.Value.IsMeeting;
         public bool IsAttendeeAppointment { get; private set; }
         public IEnumerable<long> AttendeeIds => this.meetingData.Value.AttendeeIds;
-        public OblaTec.BusinessSuite.Activities.Export.ActivitySource Source { get; private set; }
+        public ActivitySource Source { get; private set; }
 
         public static PortalAppointment TryCreate(PortalRawDataBase rawDataBase)
         {

@@ -19,12 +19,12 @@ namespace Nortavex.Connector.Portal
         public PortalRecurringMaster(PortalRawDataBase rawDataBase) : base(rawDataBase)
         {
             // Recurrence stays null when the pattern column is absent from the data.
-            if (rawDataBase.Table.Columns.Contains(FieldNames.RecurringMaster.PatternId))
+            if (rawDataBase.Table.Columns[FieldNames.RecurringMaster.PatternId])
                 Recurrence = RecurrenceFactory.CreateRecurrence(RawData.Table, RawData.RowIndex, Portal);
             var recurring_ID = rawDataBase.GetLong(FieldNames.RecurringMaster.Recurring_ID);
             long recurringMasterId = 0;
             // Uid of "root"/master appointment
-            if (rawDataBase.Table.Columns.Contains(FieldNames.RecurringMaster.Recurrence_Master_Recurrence_ID))
+            if (rawDataBase.Table.Columns[FieldNames.RecurringMaster.Recurrence_Master_Recurrence_ID])
                 recurringMasterId = rawDataBase.GetLong(FieldNames.RecurringMaster.Recurrence_Master_Recurrence_ID);
             // Without a parent recurrence id, this recurrence is treated as its own root. For
             // example, id 12 with parent 0 gives the UID parts (12, 12).
@@ -35,7 +35,7 @@ namespace Nortavex.Connector.Portal
             string recurrenceCalendarUid = null;
             // A stored UID is read only if the column exists, because partial data may not include
             // it.
-            if (rawDataBase.Table.Columns.Contains(FieldNames.RecurringMaster.CalendarUid))
+            if (rawDataBase.Table.Columns[FieldNames.RecurringMaster.CalendarUid])
             {
                 recurrenceCalendarUid = rawDataBase.GetStringRemoveInvalidChars(FieldNames.RecurringMaster.CalendarUid);
             }
@@ -107,7 +107,7 @@ namespace Nortavex.Connector.Portal
             {
                 // A master counts as deleted when its data has no subject column; no deletion flag
                 // is read.
-                if (RawData.Table.Columns.Contains(FieldNames.RecurringMaster.Subject))
+                if (RawData.Table.Columns[FieldNames.RecurringMaster.Subject])
                     return false;
                 return true;
             }

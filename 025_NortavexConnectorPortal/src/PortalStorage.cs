@@ -8,10 +8,7 @@ using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using OblaTec.BusinessSuite;
 using OblaTec.BusinessSuite.Activities;
-using OblaTec.BusinessSuite.Tools;
 using Nortavex.Business.CRM.Activity;
-using Nortavex.Business.Tools;
-using Nortavex.Connector.Portal.Session;
 using Nortavex.Connector.Portal.Settings;
 using Nortavex.Diagnostics.Extensions;
 using Nortavex.ObjectModel;
@@ -77,7 +74,7 @@ namespace Nortavex.Connector.Portal
             BusinessItem businessItem = null;
             try
             {
-                businessItem = dbScript.Portal.OpenItem(externalConnectorUserId, BusinessItem.OpenStyle.OpenedForCalling);
+                businessItem = dbScript.Portal.OpenItem(externalConnectorUserId, BusinessItem.OpenStyle.OpenForWrite);
                 businessItem.Properties["ExternalConnectorUser_Active"].ManagedValue = false;
                 businessItem.Properties["ExternalConnectorUser_AuthErrorCount"].ManagedValue = errorCount;
                 businessItem.Properties["ExternalConnectorUser_AuthErrorDate"].ManagedValue = DateTime.Now;
@@ -122,7 +119,7 @@ namespace Nortavex.Connector.Portal
 
         public void RestoreActivityFromRecycleBin(long itemId, long itemBoid)
         {
-            var activity = (ActivityBase)dbScript.Portal.OpenItem(itemId, itemBoid, BusinessItem.OpenStyle.OpenedForCalling);
+            var activity = (ActivityBase)dbScript.Portal.OpenItem(itemId, itemBoid, BusinessItem.OpenStyle.OpenForWrite);
             activity.RestoreFromRecycleBin();
             activity.SaveAndCloseToDBScript(dbScript);
         }
@@ -199,7 +196,7 @@ namespace Nortavex.Connector.Portal
         public void PerformDeleteInfoIfSelectionExists(DeleteInfo di, string conditionSql)
         {
             dbScript.AddSelect("ItemStillExists", conditionSql);
-            dbScript.AddIf(DBCondition.GreaterThan, "ItemStillExists");
+            dbScript.AddIf(DBCondition.NonEmpty, "ItemStillExists");
             dbScript.Portal.PerformDeleteInfo(di, dbScript);
             dbScript.AddEndIf();
         }

@@ -1,4 +1,3 @@
-using Nortavex.Business.Constants;
 using MailBee.Mime;
 namespace Nortavex.Connector.Portal.EmailBuilders
 {
@@ -13,11 +12,11 @@ namespace Nortavex.Connector.Portal.EmailBuilders
             // overrides both.
             var dimensionId = sensitivity == MailSensitivity.None || sensitivity == MailSensitivity.Normal
                 ? emailAccountPrivateDimensionId
-                : Common.Dimensions.SecurityPrivate.Id;
+                : Business.Constants.Common.Dimensions.SecurityPrivate.Id;
 
             if (assignedToTeam)
             {
-                dimensionId = Common.Dimensions.SecurityTeam.Id;
+                dimensionId = Business.Constants.Common.Dimensions.SecurityTeam.Id;
             }
 
             return dimensionId;

@@ -17,7 +17,7 @@ namespace Nortavex.Connector.Portal.Helpers
     {
         private static readonly TraceSource trace = new TraceSource("Connectivity.Mail");
 
-        public static void TryCheckAndCreateAutoReplyMail(IPortalStorage storage, Activity.Email bi)
+        public static void TryCheckAndCreateAutoReplyMail(IPortalStorage storage, Business.CRM.Activity.Email bi)
         {
             // Owner is the assigned person, or the assigned team when no person is set.
             var ownerId = bi.Properties["Activity_AssignedTo_Personnel_ID"].ValueAsInt64;
@@ -47,7 +47,7 @@ namespace Nortavex.Connector.Portal.Helpers
         /// <summary>
         /// Auto-reply sent on behalf of a given mail account, with no owner lookup.
         /// </summary>
-        public static void TryCreateAutoReplyMail(IPortalStorage storage, Activity.Email bi, long emailAccountId)
+        public static void TryCreateAutoReplyMail(IPortalStorage storage, Business.CRM.Activity.Email bi, long emailAccountId)
         {
             var emailSubject = bi.Properties["Activity_Subject"].ValueAsString;
             var emailSender = bi.Properties["Activity_From"].ValueAsString;
