@@ -95,12 +95,8 @@ namespace Nortavex.Connectivity.Mime.iCal
                 calendarEvent.End = new CalDateTime(value: evtEnd, tzId: null, hasTime: false);
             }
 
-            // A missing start or end comes through as DateTime.MinValue; subtracting it would give
-            // a meaningless span, so Duration is only set when both are present.
-            if (evtStart != DateTime.MinValue && evtEnd != DateTime.MinValue)
-            {
-                calendarEvent.Duration = Duration.FromTimeSpanExact(evtEnd - evtStart);
-            }
+            // The length is given by DTEND: Ical.Net 5 refuses DURATION beside it (RFC 5545 allows
+            // only one of the two), where the older API recomputed the end from it.
 
             var status = email.Properties["CalendarMail_Status"].ValueAsString;
             if (!string.IsNullOrEmpty(status))
