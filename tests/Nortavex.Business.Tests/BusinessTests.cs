@@ -6,23 +6,21 @@ using Nortavex.Business.Licensing;
 using Nortavex.Business.QRCode.Invoice;
 using Nortavex.Business.Sales.Rental;
 using Nortavex.Business.Taxes;
-using Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation;
 using Xunit;
 
 namespace Nortavex.Business.Tests
 {
     public class BusinessTests
     {
-        static BusinessTests()
+        public BusinessTests()
         {
-            ContainerFactory.Register<MobileClientVersionService, IMobileClientVersionService>();
-            ContainerFactory.Register<IsrValidator, IIsrReferenceValidator>();
+            Program.Join();
         }
 
         [Fact]
         public void TaxOnNetAndInGrossAmountAreRoundedToCents()
         {
-            var calculator = new TaxCalculator(null);
+            var calculator = ContainerFactory.GetItem<ITaxCalculator>();
 
             Assert.Equal(8.10m, calculator.GetTaxNetByPercent(8.1m, 100m));
             Assert.Equal(8.10m, calculator.GetTaxGrossByPercent(8.1m, 108.10m));
@@ -47,7 +45,7 @@ namespace Nortavex.Business.Tests
                 Message = "Order of 15 June",
             };
 
-            var lines = new InvoiceQRCodeConverter().To(invoice).ToList();
+            var lines = ContainerFactory.GetItem<IInvoiceQRCodeConverter>().To(invoice).ToList();
 
             Assert.Equal(new[] { "SPC", "0200", "1", "CH4431999123000889012", "S", "Robert Schneider AG", "Rue du Lac", "1268", "2501", "Biel", "CH" },
                 lines.Take(11));
@@ -55,7 +53,7 @@ namespace Nortavex.Business.Tests
             Assert.Equal(new[] { "QRR", "210000000003139471430009017", "Order of 15 June", "EPD" }, lines.Skip(27).Take(4));
 
             invoice.Amount.CurrencyCode = "USD";
-            Assert.Throws<ArgumentOutOfRangeException>(() => new InvoiceQRCodeConverter().To(invoice).ToList());
+            Assert.Throws<ArgumentOutOfRangeException>(() => ContainerFactory.GetItem<IInvoiceQRCodeConverter>().To(invoice).ToList());
         }
 
         [Fact]
