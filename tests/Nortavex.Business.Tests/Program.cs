@@ -17,7 +17,12 @@ namespace Nortavex.Business.Tests
 		private static readonly Lazy<Portal> joined = new Lazy<Portal>(() =>
 		{
 			var portal = LoggedInPortal.Begin();
-			foreach (var name in new[] { "OblaTec.BW2Browser", "Nortavex.BW2Client.Extensions", "Nortavex.Controls", "Nortavex.Business.Core", "OblaTec.BusinessSuite", "Nortavex.Business" })
+			// The ids the portal knows the product's objects, groups and dimensions by.
+			var id = 1000L;
+			foreach (var f in typeof(Constants).Assembly.GetTypes().Where(t => t.FullName.StartsWith("Nortavex.Business.Constants+"))
+				.SelectMany(t => t.GetFields(BindingFlags.Public | BindingFlags.Static)).Where(f => typeof(Constants.Info).IsAssignableFrom(f.FieldType)))
+				LoggedInPortal.Known(((Constants.Info)f.GetValue(null)).Guid, id++);
+			foreach (var name in new[] { "OblaTec.BW2Browser", "Nortavex.BW2Client.Extensions", "Nortavex.Controls", "Nortavex.Business.Core", "OblaTec.BusinessSuite", "Nortavex.CPortalIntegration", "Nortavex.Business" })
 				foreach (var t in Assembly.Load(name).GetTypes().Where(t => !t.IsAbstract && !t.IsInterface && typeof(IStartup).IsAssignableFrom(t)))
 				{
 					var s = (IStartup)Activator.CreateInstance(t);
@@ -36,17 +41,14 @@ namespace Nortavex.Business.Tests
 		}
 
 		/// <summary>The business object a login's configuration holds under this GUID and id.</summary>
-		public static OblaTec.BW2Browser.Infos.BusinessObjectInfo ObjectInfo(string guid, long id)
+		public static OblaTec.BW2Browser.Infos.BusinessObjectInfo ObjectInfo(string guid)
 		{
 			var infos = joined.Value.ConfigurationInfo.BusinessObjectInfos;
 			if (infos.Exists(guid))
 				return (OblaTec.BW2Browser.Infos.BusinessObjectInfo)infos[guid];
-			LoggedInPortal.Known(guid, id);
-			var boi = (OblaTec.BW2Browser.Infos.BusinessObjectInfo)FormatterServices.GetUninitializedObject(typeof(OblaTec.BW2Browser.Infos.BusinessObjectInfo));
-			LoggedInPortal.SetField(boi, "m_ID", id);
-			LoggedInPortal.SetField(boi, "m_GUID", guid);
-			LoggedInPortal.SetField(boi, "m_Infos", infos);
-			LoggedInPortal.SetField(boi, "m_Groups", new string[0]);
+			var id = joined.Value.GetItemIDbyGUID(guid);
+			var boi = (OblaTec.BW2Browser.Infos.BusinessObjectInfo)typeof(OblaTec.BW2Browser.Infos.BusinessObjectInfo)
+				.GetConstructors(BindingFlags.NonPublic | BindingFlags.Instance).Single(c => c.GetParameters().Length == 4).Invoke(new object[] { infos, id, guid, 1L });
 			var items = (OblaTec.BW2Browser.Infos.StreamBasedInfo[])Field(infos, "m_Items");
 			var count = (int)Field(infos, "m_Count");
 			Array.Resize(ref items, count + 1);
@@ -70,10 +72,10 @@ namespace Nortavex.Business.Tests
 		}
 
 		/// <summary>An item of type T as the portal opens it, with its property values.</summary>
-		public static T Opened<T>(string boGuid, long boid, long id, params object[] values) where T : BusinessItem
+		public static T Opened<T>(string boGuid, long id, params object[] values) where T : BusinessItem
 		{
 			var bi = (T)FormatterServices.GetUninitializedObject(typeof(T));
-			LoggedInPortal.SetField(bi, "_m_BusinessObjectInfo", ObjectInfo(boGuid, boid));
+			LoggedInPortal.SetField(bi, "_m_BusinessObjectInfo", ObjectInfo(boGuid));
 			LoggedInPortal.SetField(bi, "_m_Portal", joined.Value);
 			LoggedInPortal.SetField(bi, "m_ID", id);
 			LoggedInPortal.SetField(bi, "m_GUID", Guid.NewGuid().ToString());
