@@ -59,7 +59,8 @@ namespace Nortavex.Business.Tests
         [Fact]
         public void RentalPerDayBillsTheWorkDaysOfThePeriodLessPauseDaysAndTheTransportFlatRate()
         {
-            var strategy = new PerDayInvoicingStrategy(null, null)
+            // As RentalNote.GetInvoicingStrategy builds it for a rent type named PerDayInvoicingStrategy.
+            var strategy = new PerDayInvoicingStrategy(ContainerFactory.GetItem<ITimeService>(), null)
             {
                 // Monday 2 March to Friday 13 March 2026: ten work days.
                 RentalInterval = new DateTimeInterval(new DateTime(2026, 3, 2, 8, 0, 0), new DateTime(2026, 3, 13, 17, 0, 0)),
