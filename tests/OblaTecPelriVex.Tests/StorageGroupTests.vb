@@ -86,6 +86,23 @@ Public Class StorageGroupTests
     End Sub
 
     <Fact>
+    Public Sub Execute_RunsTheRowLockedFormOfAScriptsStatements()
+        ' DBScript writes UPDATE/INSERT INTO/DELETE FROM with WITH (ROWLOCK) after the table name.
+        Dim id As Long = NewTranslationID()
+        Dim sg As StorageGroup = m_app("portals." & TestDatabase.PortalGuid).Create(True)
+        Try
+            sg.Execute("INSERT INTO tbw2Translations WITH (ROWLOCK) (Translation_ID, Translation_Code) VALUES (@1, 'with (rowlock)')", StorageRestriction.Unrestricted, id)
+            sg.Execute("UPDATE tbw2Translations WITH (ROWLOCK) SET Translation_Code = Translation_Code WHERE Translation_ID = @1", StorageRestriction.Unrestricted, id)
+            Assert.Equal("with (rowlock)", CStr(TestDatabase.Scalar("SELECT Translation_Code FROM tbw2Translations WHERE Translation_ID = ?", id)))
+            sg.Execute("DELETE FROM tbw2Translations WITH (ROWLOCK) WHERE Translation_ID = @1", StorageRestriction.Unrestricted, id)
+            Assert.Equal(0L, TranslationCount(id))
+        Finally
+            sg.Close()
+            TestDatabase.Scalar("DELETE FROM tbw2Translations WHERE Translation_ID = ?", id)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReadOnlyGroup_ReadsButRefusesWritesAndTransactions()
         Dim sg As StorageGroup = m_app("portals." & TestDatabase.PortalGuid).Create(False)
         Try

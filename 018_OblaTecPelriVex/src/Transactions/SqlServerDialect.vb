@@ -5,16 +5,28 @@ Namespace Transactions
     ''' The server's statements are written in SQL Server's dialect. For DatabaseType "MySQL"
     ''' (MariaDB through ODBC) OdbcTrxStorageGroup passes each statement through ToMariaDB, which
     ''' rewrites the T-SQL forms those statements use: DATEADD(part, n, date), DATEDIFF(part, a, b),
-    ''' CONVERT(type, date, 102) and SELECT/DELETE TOP n. A number given as a date counts days from
+    ''' CONVERT(type, date, 102), SELECT/DELETE TOP n and table hints such as WITH (ROWLOCK), which
+    ''' MariaDB has no syntax for (InnoDB locks the rows it writes). A number given as a date counts days from
     ''' 1900-01-01, as in SQL Server. Text in quotes and all other SQL pass unchanged; GetDate() is
     ''' a function of the database (pelrivex-schema.sql).
     ''' </summary>
     Friend Module SqlServerDialect
         Private ReadOnly s_Call As New Regex("\b(DATEADD|DATEDIFF|CONVERT)\s*\(", RegexOptions.IgnoreCase)
+        Private Const HintName As String = "(?:NOLOCK|ROWLOCK|UPDLOCK|HOLDLOCK|SERIALIZABLE|READPAST|TABLOCKX?|XLOCK|PAGLOCK)"
+        Private ReadOnly s_Hint As New Regex("\s+WITH\s*\(\s*" & HintName & "(?:\s*,\s*" & HintName & ")*\s*\)", RegexOptions.IgnoreCase)
         Private ReadOnly s_Top As New Regex("\b(SELECT|DELETE)\s+TOP\s*(?:\(\s*(\d+)\s*\)|(\d+))", RegexOptions.IgnoreCase)
 
         Friend Function ToMariaDB(ByVal sql As String) As String
             sql = RewriteCalls(sql)
+            Dim h As Match = s_Hint.Match(sql)
+            Do While h.Success
+                If InQuotes(sql, h.Index) Then
+                    h = s_Hint.Match(sql, h.Index + h.Length)
+                Else
+                    sql = sql.Substring(0, h.Index) & " " & sql.Substring(h.Index + h.Length)
+                    h = s_Hint.Match(sql, h.Index)
+                End If
+            Loop
             ' TOP n becomes LIMIT n at the end of its statement or of the parentheses around it.
             Dim m As Match = s_Top.Match(sql)
             Do While m.Success
