@@ -51,6 +51,22 @@ Friend Module LoggedInPortal
         Return m_Portal
     End Function
 
+    Private m_PartsStarted As Boolean
+
+    ''' <summary>
+    ''' Runs the IStartup classes of parts 028 and 006 once, as the client does when it loads their
+    ''' assemblies (both name theirs Nortavex.Business.Startup).
+    ''' </summary>
+    Friend Sub StartParts()
+        If m_PartsStarted Then Return
+        m_PartsStarted = True
+        For Each part In {GetType(Nortavex.Business.CurrencyCalculator), GetType(Nortavex.Business.Taxes.TaxCalculator)}
+            Dim startup = CType(Activator.CreateInstance(part.Assembly.GetType("Nortavex.Business.Startup")), Nortavex.IStartup)
+            startup.Init()
+            startup.Dispose()
+        Next
+    End Sub
+
     ''' <summary>The portal with no rows given and no statements recorded yet.</summary>
     Friend Function Begin() As Portal
         Answers.Clear()
@@ -102,6 +118,9 @@ Friend Module LoggedInPortal
     ''' <summary>An item of the given class as the portal opens it.</summary>
     Friend Function OpenedItem(ByVal itemClass As Type, ByVal boid As Long, ByVal id As Long, ParamArray values As Object()) As BusinessItem
         Dim bi As BusinessItem = CType(FormatterServices.GetUninitializedObject(itemClass), BusinessItem)
+        ' What the item's field initializers create (not run for an uninitialized object).
+        SetField(bi, "m_InvalidProperties", New Hashtable())
+        SetField(bi, "m_InvalidProperyList", New ArrayList())
         Dim boi As Infos.BusinessObjectInfo = CType(FormatterServices.GetUninitializedObject(GetType(Infos.BusinessObjectInfo)), Infos.BusinessObjectInfo)
         SetField(boi, "m_ID", boid)
         SetField(bi, "_m_BusinessObjectInfo", boi)
@@ -112,7 +131,8 @@ Friend Module LoggedInPortal
         SetField(bi, "_m_App", m_Portal.Application)
         SetField(bi, "m_ID", id)
         Dim props As BusinessProperties = CType(GetType(BusinessProperties).GetConstructors(Flags).Single(Function(c) c.GetParameters().Length = 2).Invoke({m_Portal, bi}), BusinessProperties)
-        SetField(bi, "_m_Properties", props)
+        ' Through its WithEvents property, so the item handles its properties' changes.
+        GetType(BusinessItem).GetProperty("m_Properties", Flags).SetValue(bi, props)
         For i As Integer = 0 To values.Length - 1 Step 2
             Dim v As Object = values(i + 1)
             Dim dt = If(TypeOf v Is Decimal, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal,

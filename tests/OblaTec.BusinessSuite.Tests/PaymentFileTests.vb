@@ -14,10 +14,7 @@ Public Class PaymentFileTests
     <Fact>
     Public Sub PaymentOrderFileIsPain001OfTheReleasedInvoices()
         LoggedInPortal.Begin()
-        ' As the client runs each IStartup of an assembly it loads (028 has a Startup of that name too).
-        Dim startup = CType(Activator.CreateInstance(GetType(Nortavex.Business.Finance.Messages.PaymentIso20022Generator).Assembly.GetType("Nortavex.Business.Startup")), Nortavex.IStartup)
-        startup.Init()
-        startup.Dispose()
+        LoggedInPortal.StartParts()
         LoggedInPortal.Known(Constants.Purchase.Dimensions.EditStatusReleased.Guid, 81)
         LoggedInPortal.Known(Constants.Finance.Dimensions.PaymentModeIban.Guid, 86)
         LoggedInPortal.Known(Constants.Finance.Dimensions.BatchBookingIndividual.Guid, 89)

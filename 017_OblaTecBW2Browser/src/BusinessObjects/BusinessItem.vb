@@ -49,7 +49,7 @@ Namespace BusinessObjects
         Friend m_RealReadOnly As Boolean
         Friend m_AutomationMode As Boolean
         Friend m_WrongClass As Boolean
-        Friend m_InvalidProperties As Hashtable
+        Friend m_InvalidProperties As New Hashtable
         Friend m_CreatingWithoutSubrequests As Boolean
         Friend m_Parent As BusinessItem
         Friend WithEvents m_Properties As BusinessProperties
@@ -90,7 +90,7 @@ Namespace BusinessObjects
         Friend m_SqlReplacements As IReadOnlyDictionary(Of String, String)
 
         Private m_Silent As Boolean
-        Private m_InvalidProperyList As ArrayList
+        Private m_InvalidProperyList As New ArrayList
         Private m_AutoFillAttachments As Boolean
 
         Private m_StatusBarVisibility As Boolean
