@@ -23,7 +23,7 @@ Public Class PaymentFileTests
         LoggedInPortal.Cached("test-dimensions", 1098, 700, "language-0", "Dimension_Name", "0", "Dimension_Code", "")
         LoggedInPortal.Cached("test-dimensions", 1098, 701, "country-ch", "Dimension_Name", "Schweiz", "Dimension_Code", "CH")
         Dim values As New List(Of Object)
-        For Each doc In {(Id:=1L, Creditor:="Holz AG", Iban:="CH56 0483 5012 3456 7800 9"), (Id:=2L, Creditor:="Stahl GmbH", Iban:="CH9300762011623852957")}
+        For Each doc In {(Id:=1L, Creditor:="Holz AG", Iban:="CH56 0483 5012 3456 7800 9"), (Id:=2L, Creditor:="Stahl GmbH", Iban:="CH3908704016075473007")}
             values.AddRange({100D, doc.Id, 1021L, "Rechnung " & doc.Id, CStr(doc.Id), Date.Today.AddDays(-5), 0L, "", 700L,
                              86L, doc.Iban, "", "", False, 88L, "CHF", "", "", 0L, "", "", "", "", "",
                              7L, "UBSWCHZH80A", "", "CH93 0076 2011 6238 5295 7",
@@ -57,7 +57,7 @@ Public Class PaymentFileTests
         Assert.Equal({"261214 UBS CHF 1215", "2", "198.00"}, {header.Element(pain + "MsgId").Value, header.Element(pain + "NbOfTxs").Value, header.Element(pain + "CtrlSum").Value})
         Dim payments = root.Element(pain + "PmtInf")
         Assert.Equal("CH9300762011623852957", payments.Element(pain + "DbtrAcct").Element(pain + "Id").Element(pain + "IBAN").Value)
-        Assert.Equal({"CH5604835012345678009", "CH9300762011623852957"}, payments.Elements(pain + "CdtTrfTxInf").Select(Function(t) t.Element(pain + "CdtrAcct").Element(pain + "Id").Element(pain + "IBAN").Value).ToArray())
+        Assert.Equal({"CH5604835012345678009", "CH3908704016075473007"}, payments.Elements(pain + "CdtTrfTxInf").Select(Function(t) t.Element(pain + "CdtrAcct").Element(pain + "Id").Element(pain + "IBAN").Value).ToArray())
         Assert.Equal({"98.00", "100.00"}, payments.Descendants(pain + "InstdAmt").Select(Function(a) a.Value).ToArray())
     End Sub
 End Class
