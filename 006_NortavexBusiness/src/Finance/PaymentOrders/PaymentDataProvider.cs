@@ -158,8 +158,7 @@ namespace Nortavex.Business.Finance.PaymentOrders
 
             for (int i = 0; i < table.RowCount; i++)
             {
-                // This read takes no row index, unlike the other reads in the loop.
-                long languageDimensionId = Convert.ToInt64(table.GetValue(prefixForDb + "Document_Language_Dimension_ID"));
+                long languageDimensionId = Convert.ToInt64(table.GetValue(i, prefixForDb + "Document_Language_Dimension_ID"));
                 // The language dimension's name holds the language number used for all later
                 // cached text lookups on this row.
                 int languageNumber = Convert.ToInt32(this.portal.Cache.GetItemText(Convert.ToInt32(languageDimensionId), "[{Dimension_Name}]"));
