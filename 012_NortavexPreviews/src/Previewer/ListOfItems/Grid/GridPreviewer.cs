@@ -974,7 +974,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
                     },
                 };
 
-            var newIds = DataProvider.Portal.Cache.GetCachedIDs(DataProvider.Portal.GetItemIDbyGUID(boGuid));
+            var newIds = DataProvider.Portal.Cache.GetCachedIDs(boGuid);
             // Picture keys are looked up separately and matched by id. Items with no picture key
             // get null.
             var pictureKeys = businessItemTextService.GetItemsText(newIds, ItemCacheFormat.PictureKey);
