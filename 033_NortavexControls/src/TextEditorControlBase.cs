@@ -207,7 +207,7 @@ namespace Nortavex.Controls
         {
             try
             {
-                IBrowseable[] SearchGroupInfo = base.Container.ControlDataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos["271396b1-c9a5-4916-91a3-7b656e53fb1b"].Members();
+                IBrowseable[] SearchGroupInfo = base.Container.ControlDataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos["271396b1-c9a5-4916-91a3-7b656e53fb1b"].AdditionalGroupMembers;
                 if (SearchGroupInfo.GetUpperBound(0) >= 0)
                 {
                     long itemID = 0L;

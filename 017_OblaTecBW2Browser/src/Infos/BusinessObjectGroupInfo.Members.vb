@@ -33,6 +33,25 @@ Partial Public Class BusinessObjectGroupInfo
 	End Function
 
 	''' <summary>
+	''' The members as listed by GetAdditionalGroupMembersGUID: nested groups stay groups, not
+	''' expanded into their members. GUIDs no longer configured are skipped.
+	''' </summary>
+	Public ReadOnly Property AdditionalGroupMembers() As IBrowseable()
+		Get
+			Dim result As New List(Of IBrowseable)
+			Dim config As ConfigurationInfo = Portal.ConfigurationInfo
+			For Each memberGuid As String In config.BusinessObjectInfos.GetAdditionalGroupMembersGUID(GUID).Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+				If config.BusinessObjectInfos.Exists(memberGuid) Then
+					result.Add(config.BusinessObjectInfos(memberGuid))
+				ElseIf config.BusinessObjectGroupInfos.Exists(memberGuid) Then
+					result.Add(config.BusinessObjectGroupInfos(memberGuid))
+				End If
+			Next
+			Return result.ToArray()
+		End Get
+	End Property
+
+	''' <summary>
 	''' The IDs (comma-separated) of the members whose items the current user may read. A member
 	''' without security group is readable.
 	''' </summary>
