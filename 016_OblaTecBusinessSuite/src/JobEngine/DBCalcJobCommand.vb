@@ -116,7 +116,7 @@ Namespace JobEngine
             UpdateItemDbInfo(dbs, totalActivitiesSize, UserDBQuotaTypes.Activities)
             UpdateItemDbInfo(dbs, totalDocumentSize, UserDBQuotaTypes.Documents)
 
-            UpdateItemDbInfo(dbs, CDbl(totalUsage.DocumentSizeKb), UserDBQuotaTypes.Documents)
+            UpdateItemDbInfo(dbs, CDbl(totalUsage.DocumentSizeKb), UserDBQuotaTypes.CrmDocuments)
             UpdateItemDbInfo(dbs, CDbl(totalUsage.AttachmentSizeKb), UserDBQuotaTypes.Attachments)
             ' Email attachments are a subset of activity attachments, so they are subtracted. For
             ' example, 900 - 600 leaves 300 KB for other activities. The same applies to the
@@ -199,7 +199,7 @@ Namespace JobEngine
                         '' Documents attributable to this user and not to particular team.
                         UpdateItemDbInfo(dbs, CDbl(usage.DocumentSizeKb + usage.AttachmentSizeKb), UserDBQuotaTypes.Documents, persId)
                         UpdateItemDbInfo(dbs, CDbl(usage.AttachmentSizeKb), UserDBQuotaTypes.Attachments, persId)
-                        UpdateItemDbInfo(dbs, CDbl(usage.DocumentSizeKb), UserDBQuotaTypes.Documents, persId)
+                        UpdateItemDbInfo(dbs, CDbl(usage.DocumentSizeKb), UserDBQuotaTypes.CrmDocuments, persId)
                         UpdateItemDbInfo(dbs, CDbl(usage.ArchivedDocumentSizeKb + usage.ArchivedAttachmentSizeKb), UserDBQuotaTypes.ArchivedDocuments, persId)
                     End If
                 Else
