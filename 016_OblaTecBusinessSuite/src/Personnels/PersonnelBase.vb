@@ -233,7 +233,7 @@ Namespace Personnels
                         Next
                     ElseIf qmie.Key = "NewItem" Then
                         ' New is offered only when the grid is editable, the user may create items
-                        ' in the grid's security group, and the protection level is Restricted.
+                        ' in the grid's security group, and the protection level is ReadWrite.
                         ' All three must hold.
                         qmie.Return = Not tg.ReadOnly AndAlso
                             Portal.User.HasPermissionStatic(Portal.ConfigurationInfo.BusinessObjectInfos(tg.BusinessObjectGUID).SecurityGroupGUID, Nortavex.ObjectModel.ItemPermission.Create, Nothing, 0, Nothing) AndAlso
