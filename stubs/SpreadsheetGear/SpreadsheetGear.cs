@@ -1,8 +1,7 @@
 // Stand-in for SpreadsheetGear (no registry serves it), written from the callers in part 038.
-// Called members only: a workbook holds worksheets, a worksheet holds shapes, a chart shape holds
-// a chart; all of it lives in memory. The view control is a WinForms control.
+// Called members only: the callers are handed workbooks, worksheets, shapes and charts and make
+// none, so these are interfaces; the view control is a WinForms control.
 using System.Collections;
-using System.Collections.Generic;
 using System.Threading;
 using SpreadsheetGear.Charts;
 using SpreadsheetGear.Shapes;
@@ -17,7 +16,6 @@ namespace SpreadsheetGear
 
     public interface IWorksheets : IEnumerable
     {
-        IWorksheet Add();
     }
 
     public interface IWorksheet
@@ -41,72 +39,6 @@ namespace SpreadsheetGear
         bool DisplayHeadings { get; set; }
         bool DisplayGridlines { get; set; }
     }
-
-    /// <summary>Creates workbooks.</summary>
-    public static class Factory
-    {
-        /// <summary>A new workbook with one worksheet, "Sheet1".</summary>
-        public static IWorkbook GetWorkbook()
-        {
-            var workbook = new Workbook();
-            workbook.Worksheets.Add();
-            return workbook;
-        }
-    }
-
-    internal sealed class Workbook : IWorkbook, IWorkbookWindowInfo
-    {
-        private readonly WorksheetList worksheets;
-
-        public Workbook()
-        {
-            worksheets = new WorksheetList(this);
-        }
-
-        public IWorksheets Worksheets => worksheets;
-        public IWorkbookWindowInfo WindowInfo => this;
-        public bool DisplayWorkbookTabs { get; set; } = true;
-        public bool DisplayHorizontalScrollBar { get; set; } = true;
-        public bool DisplayVerticalScrollBar { get; set; } = true;
-    }
-
-    internal sealed class WorksheetList : IWorksheets
-    {
-        private readonly Workbook workbook;
-        private readonly List<IWorksheet> items = new List<IWorksheet>();
-
-        public WorksheetList(Workbook workbook)
-        {
-            this.workbook = workbook;
-        }
-
-        public IWorksheet Add()
-        {
-            var sheet = new Worksheet(workbook, "Sheet" + (items.Count + 1));
-            items.Add(sheet);
-            return sheet;
-        }
-
-        public IEnumerator GetEnumerator() => items.GetEnumerator();
-    }
-
-    internal sealed class Worksheet : IWorksheet, IWorksheetWindowInfo
-    {
-        public Worksheet(IWorkbook workbook, string name)
-        {
-            Workbook = workbook;
-            Name = name;
-            Shapes = new ShapeList();
-        }
-
-        public string Name { get; set; }
-        public IWorkbook Workbook { get; }
-        public IShapes Shapes { get; }
-        public bool ProtectContents { get; set; }
-        public IWorksheetWindowInfo WindowInfo => this;
-        public bool DisplayHeadings { get; set; } = true;
-        public bool DisplayGridlines { get; set; } = true;
-    }
 }
 
 namespace SpreadsheetGear.Shapes
@@ -118,7 +50,6 @@ namespace SpreadsheetGear.Shapes
 
     public interface IShapes : IEnumerable
     {
-        IShape AddChart(double left, double top, double width, double height);
     }
 
     public interface IShape
@@ -127,41 +58,6 @@ namespace SpreadsheetGear.Shapes
         string Name { get; set; }
         IChart Chart { get; }
         void Delete();
-    }
-
-    internal sealed class ShapeList : IShapes
-    {
-        private readonly List<Shape> items = new List<Shape>();
-
-        public IShape AddChart(double left, double top, double width, double height)
-        {
-            var shape = new Shape(this, ShapeType.Chart, "Chart " + (items.Count + 1), new Chart());
-            items.Add(shape);
-            return shape;
-        }
-
-        internal void Remove(Shape shape) => items.Remove(shape);
-
-        // A copy, so that a shape may be deleted while the shapes are enumerated.
-        public IEnumerator GetEnumerator() => items.ToArray().GetEnumerator();
-    }
-
-    internal sealed class Shape : IShape
-    {
-        private readonly ShapeList owner;
-
-        public Shape(ShapeList owner, ShapeType type, string name, IChart chart)
-        {
-            this.owner = owner;
-            Type = type;
-            Name = name;
-            Chart = chart;
-        }
-
-        public ShapeType Type { get; }
-        public string Name { get; set; }
-        public IChart Chart { get; }
-        public void Delete() => owner.Remove(this);
     }
 }
 
@@ -183,15 +79,6 @@ namespace SpreadsheetGear.Charts
     {
         bool IncludeInLayout { get; set; }
         string Text { get; set; }
-    }
-
-    internal sealed class Chart : IChart, IChartTitle
-    {
-        public bool HasTitle { get; set; }
-        public IChartTitle ChartTitle => this;
-        public ChartType ChartType { get; set; }
-        public bool IncludeInLayout { get; set; }
-        public string Text { get; set; }
     }
 }
 
