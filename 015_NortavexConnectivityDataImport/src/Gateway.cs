@@ -647,8 +647,8 @@ namespace Nortavex.Connectivity.DataImport
 
         /// <summary>
         /// Returns true only when a new item was created; bItem stays null when an existing item is
-        /// skipped under Create/CreateOrSkip or an unknown item is skipped under Update, and the
-        /// caller reports it as ignored.
+        /// skipped under IgnoreExistingData or an unknown item is skipped under
+        /// OverrideOnlyExistingData, and the caller reports it as ignored.
         /// </summary>
         protected bool IsBusinessItemNew(ref BusinessItem bItem, Hashtable items, long id)
         {

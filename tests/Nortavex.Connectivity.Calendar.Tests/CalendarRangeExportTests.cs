@@ -8,6 +8,7 @@ using System.Runtime.Serialization;
 using Nortavex.Business.CRM.Activity;
 using Nortavex.Connectivity.Calendar.Exporter;
 using Nortavex.Connectivity.Calendar.Importer;
+using Nortavex.Connectivity.EShop.PhpepperShop.Tests;
 using Nortavex.ObjectModel;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.Infos;
@@ -34,7 +35,7 @@ namespace Nortavex.Connectivity.Calendar.Tests
 		[Fact]
 		public void Export_WritesOneFilePerEmployeeAndTeamAndCountsASharedAppointmentInBoth()
 		{
-			LoggedIn();
+			portal = LoggedInPortal.Begin();
 			Cached(9001, 5, "Personnel_Firstname", "Jane", "Personnel_Lastname", "Doe");
 			Cached(9002, 7, "Team_Name", "Sales");
 			Directory.CreateDirectory(this.folder);
@@ -74,63 +75,29 @@ namespace Nortavex.Connectivity.Calendar.Tests
 			public PortalCalendarItem LoadPortalCalendarItem(ItemUniqueId uniqueId) => throw new NotSupportedException();
 		}
 
-		private static void LoggedIn()
-		{
-			if (portal != null)
-				return;
-			var root = Path.Combine(Path.GetTempPath(), "cal026-" + Guid.NewGuid().ToString("N"));
-			Directory.CreateDirectory(root);
-			var xml = "<Configuration><Portals><Portal><Guid>{00000000-0000-0000-0000-000000000026}</Guid>" +
-				"<DisplayName>Test</DisplayName><ConnectionURL>http://127.0.0.1/</ConnectionURL></Portal></Portals></Configuration>";
-			File.WriteAllText(Path.Combine(root, "portals.xml"), xml);
-			File.WriteAllText(root + "\\portals.xml", xml);
-			var app = new OblaTec.BW2Browser.Application(root, root);
-			var portals = Field(app, "m_Portals");
-			var info = portals.GetType().GetProperties(Flags).First(x => x.Name == "Item" && x.GetIndexParameters()[0].ParameterType == typeof(string))
-				.GetValue(portals, new object[] { "{00000000-0000-0000-0000-000000000026}" });
-			portal = (Portal)typeof(Portal).GetConstructors(Flags).Single(c => c.GetParameters().Length == 3).Invoke(new[] { app, info, "" });
-			SetField(app, "m_portal", portal);
-		}
-
 		/// <summary>An item in the portal's item cache, of a business object whose cached fields are the names given.</summary>
 		private static void Cached(long boid, long id, params string[] nameValues)
 		{
 			var infos = portal.ConfigurationInfo.BusinessObjectInfos;
 			var boi = (BusinessObjectInfo)FormatterServices.GetUninitializedObject(typeof(BusinessObjectInfo));
-			SetField(boi, "m_ID", boid);
+			LoggedInPortal.SetField(boi, "m_ID", boid);
 			var propType = typeof(BusinessObjectInfo).GetNestedType("CachedPropertyInfo", Flags);
 			var props = Array.CreateInstance(propType, nameValues.Length / 2);
 			for (var i = 0; i < props.Length; i++)
 				props.SetValue(FormatterServices.PopulateObjectMembers(Activator.CreateInstance(propType), new MemberInfo[] { propType.GetField("Name", Flags) }, new object[] { nameValues[i * 2] }), i);
-			SetField(boi, "m_CachedProperties", props);
-			var items = (Array)Field(infos, "m_Items");
+			LoggedInPortal.SetField(boi, "m_CachedProperties", props);
+			var items = (Array)LoggedInPortal.Field(infos, "m_Items");
 			var grown = Array.CreateInstance(items.GetType().GetElementType(), items.Length + 1);
 			Array.Copy(items, grown, items.Length);
 			grown.SetValue(boi, items.Length);
-			SetField(infos, "m_Items", grown);
-			((Hashtable)Field(infos, "m_IDs"))[boid] = items.Length;
+			LoggedInPortal.SetField(infos, "m_Items", grown);
+			((Hashtable)LoggedInPortal.Field(infos, "m_IDs"))[boid] = items.Length;
 			var itemType = typeof(Cache).GetNestedType("CacheItem", Flags);
 			var values = Enumerable.Range(0, nameValues.Length / 2).Select(i => nameValues[i * 2 + 1]).ToArray();
 			var ci = FormatterServices.PopulateObjectMembers(Activator.CreateInstance(itemType),
 				new[] { "ID", "BOID", "GUID", "Values" }.Select(n => (MemberInfo)itemType.GetField(n)).ToArray(),
 				new object[] { id, boid, Guid.NewGuid().ToString(), values });
-			((Hashtable)Field(portal.Cache, "m_IDs"))[id] = ci;
-		}
-
-		private static void SetField(object target, string name, object value)
-		{
-			var t = target.GetType();
-			while (t.GetField(name, Flags | BindingFlags.DeclaredOnly) == null)
-				t = t.BaseType;
-			t.GetField(name, Flags | BindingFlags.DeclaredOnly).SetValue(target, value);
-		}
-
-		private static object Field(object target, string name)
-		{
-			var t = target.GetType();
-			while (t.GetField(name, Flags | BindingFlags.DeclaredOnly) == null)
-				t = t.BaseType;
-			return t.GetField(name, Flags | BindingFlags.DeclaredOnly).GetValue(target);
+			((Hashtable)LoggedInPortal.Field(portal.Cache, "m_IDs"))[id] = ci;
 		}
 	}
 }

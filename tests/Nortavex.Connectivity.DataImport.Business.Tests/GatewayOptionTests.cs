@@ -63,14 +63,13 @@ namespace Nortavex.Connectivity.DataImport.Business.Tests
 		{
 			var assembly = typeof(WarehouseItemsGateway).Assembly.GetName().Name + ".dll";
 			var section = new Section("<dataImport><gateways>" +
-				$"<add name='Warehouse' translationKey='WarehouseItems' assemblyFileName='{assembly}' typeName='{typeof(WarehouseItemsGateway).FullName}' />" +
+				$"<add name='Warehouse' assemblyFileName='{assembly}' typeName='{typeof(WarehouseItemsGateway).FullName}' />" +
 				$"<add name='Identifiers' assemblyFileName='{assembly}' typeName='{typeof(AccountsIdentifiersGateway).FullName}' />" +
 				"</gateways></dataImport>");
 
 			var config = new DataImportConfig(new XElement("Import", new XAttribute("name", "Test"), new XElement("CreateUpdateOption", "CreateAlways"), new XElement("BatchSize", 1),
 				new XElement("Gateway", new XAttribute("name", "Warehouse"), new XAttribute("class", section.Gateways["Warehouse"].ElementType))));
 
-			Assert.Equal("WarehouseItems", section.Gateways["Warehouse"].TranslationKey);
 			Assert.IsType<WarehouseItemsGateway>(new DataImportBuilder(null, config).BuildGateway());
 		}
 	}

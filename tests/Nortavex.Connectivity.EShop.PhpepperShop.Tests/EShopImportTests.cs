@@ -190,7 +190,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 		public void Duplicate_accounts_are_looked_for_as_the_connector_setting_says()
 		{
 			Begin();
-			LoggedInPortal.SetField(OblaTec.BW2Browser.Application.CurrentInstance, "m_interactive", true);
+			OblaTec.BW2Browser.Application.CurrentInstance.Interactive = true;
 			var existing = LoggedInPortal.OpenedItem(7, 40, Address);
 			var created = LoggedInPortal.OpenedItem(7, 0, Address);
 

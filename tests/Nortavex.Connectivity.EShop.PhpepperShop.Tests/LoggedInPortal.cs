@@ -117,7 +117,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			t.GetField(name, Flags | BindingFlags.DeclaredOnly).SetValue(target, value);
 		}
 
-		private static object Field(object target, string name)
+		public static object Field(object target, string name)
 		{
 			var t = target.GetType();
 			while (t.GetField(name, Flags | BindingFlags.DeclaredOnly) == null)

@@ -3,6 +3,7 @@ using System.Collections;
 using System.Reflection;
 using System.Runtime.Serialization;
 using System.Text;
+using Nortavex.Connectivity.EShop.PhpepperShop.Tests;
 using Nortavex.Connectivity.Mime.Vcf;
 using OblaTec.BusinessSuite.Personnels;
 using OblaTec.BusinessSuite.Personnels.Contacts;
@@ -18,16 +19,11 @@ namespace Nortavex.Connectivity.Mime.Tests
 	{
 		private const BindingFlags Any = BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static;
 
-		/// <summary>The portal the converter looks countries up in: an empty cache, no server.</summary>
+		/// <summary>The portal the converter looks countries up in: the one a login leaves (the application's
+		/// current portal, which the other tests of this project share).</summary>
 		public VisitCardTests()
 		{
-			var app = (Application)FormatterServices.GetUninitializedObject(typeof(Application));
-			var portal = (Portal)FormatterServices.GetUninitializedObject(typeof(Portal));
-			var cache = (Cache)FormatterServices.GetUninitializedObject(typeof(Cache));
-			typeof(Cache).GetField("m_IDs", Any).SetValue(cache, new Hashtable());
-			typeof(Portal).GetField("m_Cache", Any).SetValue(portal, cache);
-			typeof(Application).GetField("m_portal", Any).SetValue(app, portal);
-			typeof(Application).GetField("ms_Instance", Any).SetValue(null, app);
+			LoggedInPortal.Begin();
 		}
 
 		/// <summary>An item of type T holding the given properties (strings unless named as dates).</summary>
