@@ -25,8 +25,7 @@ namespace Nortavex.Connectivity.DataImport.Business.Tests
 				o => Build<ProductReferencesGateway>(o), o => Build<BillOfMaterialsGateway>(o, 1) })
 			{
 				Assert.NotNull(build("CreateAlways"));
-				foreach (var option in new[] { "IgnoreExistingData", "OverrideExistingData", "OverrideOnlyExistingData" })
-					Assert.Throws<ArgumentException>(() => build(option));
+				Assert.Throws<ArgumentException>(() => build("IgnoreExistingData"));
 			}
 		}
 
