@@ -25,7 +25,7 @@ namespace Nortavex.Connectivity.DataImport
 		public override void Initialize()
 		{
 			Initialize("terpConstructionProjectAccountImport JOIN terpAccounts ON " + m_IdField + " = ConstructionProjectAccountImport_Account_ID",
-				m_IdField, "ConstructionProjectAccountImport_Source = " + m_FormatType);
+				m_IdField, "ConstructionProjectAccountImport_Source = @1", m_FormatType);
 		}
 
 		public ItemUniqueId ResolveID(string externalKey)

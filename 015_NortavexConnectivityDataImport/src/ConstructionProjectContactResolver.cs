@@ -29,9 +29,8 @@ namespace Nortavex.Connectivity.DataImport
 
 		public override void Initialize()
 		{
-			// Both values are numbers (the format from the configuration, the account id), not imported text.
 			Initialize("terpConstructionProjectContactImport JOIN terpAccountsContacts ON " + m_IdField + " = ConstructionProjectContactImport_AccountContact_ID",
-				m_IdField, "ConstructionProjectContactImport_Source = " + m_FormatType + " AND AccountContact_Account_ID = " + m_AccountId);
+				m_IdField, "ConstructionProjectContactImport_Source = @1 AND AccountContact_Account_ID = @2", m_FormatType, m_AccountId);
 		}
 
 		public ItemUniqueId ResolveID(string externalKey)

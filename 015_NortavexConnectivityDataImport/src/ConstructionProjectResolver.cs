@@ -22,9 +22,8 @@ namespace Nortavex.Connectivity.DataImport
 
 		public override void Initialize()
 		{
-			// The format is a number from the gateway's configuration, not imported text.
 			Initialize("terpProjects LEFT JOIN terpConstructionProjectImport ON ConstructionProjectImport_Project_ID = Project_ID" +
-				" AND ConstructionProjectImport_Source = " + m_FormatType, "Project_ID");
+				" AND ConstructionProjectImport_Source = @1", "Project_ID", null, m_FormatType);
 		}
 
 		public ItemUniqueId ResolveID(string externalKey)

@@ -23,8 +23,7 @@ namespace Nortavex.Connectivity.DataImport
             string tableName = m_Portal.ConfigurationInfo.GetTableByColumn(m_Fields[0]);
             DatabaseTableInfo tableInfo = m_Portal.ConfigurationInfo.GetTableInfo(tableName);
 
-            // The business object id is a number from the portal, not imported text.
-            Initialize(tableName, tableInfo.IDColumn, "Item_BOID = " + m_Portal.GetItemIDbyGUID(m_BOGUID));
+            Initialize(tableName, tableInfo.IDColumn, "Item_BOID = @1", m_Portal.GetItemIDbyGUID(m_BOGUID));
         }
     }
 }

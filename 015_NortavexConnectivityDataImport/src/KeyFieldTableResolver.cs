@@ -196,7 +196,8 @@ namespace Nortavex.Connectivity.DataImport
 			Initialize(tableName, iDColumn, null);
 		}
 
-		public void Initialize(string tableName, string IDColumn, string sqlRestriction)
+		/// <summary>The restriction may name values as @1, @2... given in args.</summary>
+		public void Initialize(string tableName, string IDColumn, string sqlRestriction, params object[] args)
 		{
 			StringBuilder query = new StringBuilder();
 
@@ -217,7 +218,19 @@ namespace Nortavex.Connectivity.DataImport
 				query.Append(" WHERE ").Append(sqlRestriction);
 			}
 
-			m_ExistingItemsTable = m_Portal.GetTableNoCacheUpdate(query.ToString());
+			if (args.Length == 0)
+			{
+				m_ExistingItemsTable = m_Portal.GetTableNoCacheUpdate(query.ToString());
+			}
+			else
+			{
+				using (OblaTec.BW2Browser.Database.DBScript dbs = m_Portal.CreateDBScript())
+				{
+					dbs.AutomaticCacheUpdate = false;
+					dbs.AddSelect("items", query.ToString(), args);
+					m_ExistingItemsTable = dbs.Execute().GetTable("items");
+				}
+			}
 			// Reloading the table also forgets which items were flagged as changed.
 			m_ChangeList.Clear();
 		}

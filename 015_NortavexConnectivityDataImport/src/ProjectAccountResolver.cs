@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Linq;
 using OblaTec.BW2Browser;
 using OblaTec.BW2Browser.BusinessObjects;
+using OblaTec.BW2Browser.Database;
 using OblaTec.BW2Browser.Tools;
 
 namespace Nortavex.Connectivity.DataImport
@@ -47,8 +48,14 @@ namespace Nortavex.Connectivity.DataImport
 				return;
 			}
 
-			Table t = m_Portal.GetTableNoCacheUpdate("SELECT ProjectAccount_ID, ProjectAccount_Account_ID, ProjectAccount_AccountContact_ID, Dimension_Code " +
-				"FROM terpProjectsAccounts LEFT JOIN terpDimensions ON Dimension_ID = ProjectAccount_Type_Dimension_ID WHERE ProjectAccount_Project_ID = " + projectId);
+			Table t;
+			using (DBScript dbs = m_Portal.CreateDBScript())
+			{
+				dbs.AutomaticCacheUpdate = false;
+				dbs.AddSelect("partners", "SELECT ProjectAccount_ID, ProjectAccount_Account_ID, ProjectAccount_AccountContact_ID, Dimension_Code " +
+					"FROM terpProjectsAccounts LEFT JOIN terpDimensions ON Dimension_ID = ProjectAccount_Type_Dimension_ID WHERE ProjectAccount_Project_ID = @1", projectId);
+				t = dbs.Execute().GetTable("partners");
+			}
 			for (int i = 0; i < t.RowCount; i++)
 			{
 				// A row with no contact reads as null or 0.

@@ -10,7 +10,7 @@ namespace Nortavex.Connectivity.DataImport.Business.Tests
 		public void A_project_is_found_by_its_mapping_or_code_and_a_new_one_is_queued_once()
 		{
 			var portal = LoggedInPortal.Begin();
-			LoggedInPortal.Rows("ConstructionProjectImport_Source = 3", "Project_ID, Item_BOID, Item_Guid, ConstructionProjectImport_ExternalKey, Project_Code",
+			LoggedInPortal.Rows("ConstructionProjectImport_Source = @1", "Project_ID, Item_BOID, Item_Guid, ConstructionProjectImport_ExternalKey, Project_Code",
 				5L, 40L, "g5", "A1", "X-9", 6L, 40L, "g6", null, "BB_B2");
 			var resolver = new ConstructionProjectResolver(portal, 3, "BB_");
 			resolver.Initialize();
