@@ -43,8 +43,6 @@ namespace DevExpress.XtraBars
 
         public bool ShowCaption { get; set; }
 
-        public string MenuCaption { get; set; }
-
         public BarItemLinkCollection ItemLinks { get; }
 
         public LinksInfo LinksPersistInfo { get; }
@@ -62,11 +60,6 @@ namespace DevExpress.XtraBars
         public void AddItems(BarItem[] items)
         {
             ItemLinks.AddRange(items);
-        }
-
-        public void ClearLinks()
-        {
-            ItemLinks.Clear();
         }
 
         public void ShowPopup(Point screenPoint)

@@ -28,7 +28,6 @@ namespace DevExpress.XtraRichEdit
 	public class DocumentSaveOptions
 	{
 		public DocumentFormat DefaultFormat { get; set; } = DocumentFormat.Rtf;
-		public string CurrentFileName { get; set; }
 	}
 
 	public class MhtDocumentExporterOptions

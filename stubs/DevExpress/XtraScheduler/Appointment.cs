@@ -44,8 +44,6 @@ namespace DevExpress.XtraScheduler
 
         public object StatusKey { get; set; }
 
-        public object LabelKey { get; set; }
-
         public object ResourceId { get; set; }
 
         /// <summary>How much of the work is done, 0 to 100.</summary>

@@ -396,7 +396,7 @@ namespace DevExpress.XtraScheduler
             if (drag.Resize)
             {
                 edited.End = cell.Interval.End > source.Start ? cell.Interval.End : source.Start + ActiveView.Step;
-                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime, cell.Resource);
+                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime);
                 AppointmentResizing?.Invoke(this, args);
             }
             else
@@ -437,7 +437,7 @@ namespace DevExpress.XtraScheduler
             bool allow;
             if (drag.Resize)
             {
-                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime, cell?.Resource);
+                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime);
                 AppointmentResized?.Invoke(this, args);
                 allow = args.Allow;
             }

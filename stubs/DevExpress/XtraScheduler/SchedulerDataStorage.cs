@@ -274,7 +274,6 @@ namespace DevExpress.XtraScheduler
             appointment.Id = RowReader.Read(row, Mappings.AppointmentId);
             appointment.ResourceId = RowReader.Read(row, Mappings.ResourceId);
             appointment.StatusKey = RowReader.Read(row, Mappings.Status);
-            appointment.LabelKey = RowReader.Read(row, Mappings.Label);
             appointment.PercentComplete = Convert.ToInt32(RowReader.Read(row, Mappings.PercentComplete) ?? 0);
             foreach (var mapping in CustomFieldMappings)
             {
@@ -362,12 +361,6 @@ namespace DevExpress.XtraScheduler
         {
             Items.Clear();
             storage.OnAppointmentsChanged();
-        }
-
-        /// <summary>The resource with that id, or null.</summary>
-        public Resource GetResourceById(object id)
-        {
-            return Items.FirstOrDefault(r => Equals(r.Id, id));
         }
 
         internal void Reload()

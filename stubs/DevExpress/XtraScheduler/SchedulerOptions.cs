@@ -362,12 +362,11 @@ namespace DevExpress.XtraScheduler
     /// <summary>An appointment being resized at one side: the stored one and its resized copy.</summary>
     public class AppointmentResizeEventArgs : EventArgs
     {
-        public AppointmentResizeEventArgs(Appointment sourceAppointment, Appointment editedAppointment, ResizedSide resizedSide, Resource hitResource)
+        public AppointmentResizeEventArgs(Appointment sourceAppointment, Appointment editedAppointment, ResizedSide resizedSide)
         {
             SourceAppointment = sourceAppointment;
             EditedAppointment = editedAppointment;
             ResizedSide = resizedSide;
-            HitResource = hitResource;
         }
 
         public Appointment SourceAppointment { get; }
@@ -375,8 +374,6 @@ namespace DevExpress.XtraScheduler
         public Appointment EditedAppointment { get; }
 
         public ResizedSide ResizedSide { get; }
-
-        public Resource HitResource { get; }
 
         public bool Allow { get; set; } = true;
 
@@ -387,13 +384,6 @@ namespace DevExpress.XtraScheduler
 
     public class MoreButtonClickedEventArgs : EventArgs
     {
-        public MoreButtonClickedEventArgs(Appointment targetAppointment)
-        {
-            TargetAppointment = targetAppointment;
-        }
-
-        public Appointment TargetAppointment { get; }
-
         public bool Handled { get; set; }
     }
 

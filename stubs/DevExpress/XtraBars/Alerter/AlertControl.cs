@@ -97,23 +97,17 @@ namespace DevExpress.XtraBars.Alerter
         {
             Caption = caption;
             Text = text;
-            HotTrackedText = hotTrackedText;
             Image = image;
             Tag = tag;
-            AutoHeight = autoHeight;
         }
 
         public string Caption { get; set; }
 
         public string Text { get; set; }
 
-        public string HotTrackedText { get; set; }
-
         public Image Image { get; set; }
 
         public object Tag { get; set; }
-
-        public bool AutoHeight { get; set; }
     }
 
     public class AlertFormCore : Form

@@ -177,8 +177,6 @@ namespace DevExpress.XtraBars.Docking
 
         public bool AllowDockFill { get; set; } = true;
 
-        public bool AllowDockLeft { get; set; } = true;
-
         public bool AllowDockRight { get; set; } = true;
 
         public bool AllowDockTop { get; set; } = true;
@@ -190,8 +188,6 @@ namespace DevExpress.XtraBars.Docking
         public bool ShowCloseButton { get; set; } = true;
 
         public bool ShowMaximizeButton { get; set; } = true;
-
-        public bool ShowAutoHideButton { get; set; } = true;
     }
 
     public delegate void DockPanelEventHandler(object sender, DockPanelEventArgs e);

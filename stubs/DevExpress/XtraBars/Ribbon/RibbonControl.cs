@@ -22,7 +22,6 @@ namespace DevExpress.XtraBars.Ribbon
 
         private readonly TabControl tabs;
         private readonly ToolStrip toolStrip;
-        private RibbonViewInfo viewInfo;
         private bool minimized;
         private int updateLevel;
         private System.Collections.Generic.List<Action> defaultLayout = new System.Collections.Generic.List<Action>();
@@ -41,7 +40,6 @@ namespace DevExpress.XtraBars.Ribbon
             PageHeaderItemLinks = new BarItemLinkCollection(null, e => ShowToolStrip());
             ExpandCollapseItem = new BarButtonItem { Caption = "Minimize the ribbon" };
             ExpandCollapseItem.ItemClick += (s, e) => Minimized = !Minimized;
-            tabs.SelectedIndexChanged += (s, e) => SelectedPageChanged?.Invoke(this, EventArgs.Empty);
             tabs.MouseUp += (s, e) =>
             {
                 if (e.Button == MouseButtons.Right)
@@ -54,8 +52,6 @@ namespace DevExpress.XtraBars.Ribbon
         public event ItemClickEventHandler ItemClick;
 
         public event RibbonCustomizationMenuEventHandler ShowCustomizationMenu;
-
-        public event EventHandler SelectedPageChanged;
 
         public event CustomizationFormShowingEventHandler CustomizationFormShowing;
 
@@ -151,9 +147,6 @@ namespace DevExpress.XtraBars.Ribbon
                 }
             }
         }
-
-        /// <summary>The ribbon's layout information, made by CreateViewInfo.</summary>
-        public RibbonViewInfo ViewInfo => viewInfo ?? (viewInfo = CreateViewInfo());
 
         /// <summary>Holds back showing the pages until EndUpdate.</summary>
         public void BeginUpdate()

@@ -35,8 +35,6 @@ namespace DevExpress.XtraNavBar.ViewInfo
         {
         }
 
-        public NavigationPaneHeaderPainter HeaderPainter => CreateNavPaneHeaderPainter();
-
         protected virtual NavigationPaneHeaderPainter CreateNavPaneHeaderPainter()
         {
             return new NavigationPaneHeaderPainter(this);

@@ -11,15 +11,6 @@ namespace DevExpress.XtraSpellChecker.Native
 		private readonly Dictionary<Type, Type> classes = new Dictionary<Type, Type>();
 
 		public void RegisterClass(Type controlType, Type handlerType) => classes[controlType] = handlerType;
-
-		/// <summary>The handler type registered for the control's type or its nearest base type.</summary>
-		public Type GetClass(Type controlType)
-		{
-			for (var type = controlType; type != null; type = type.BaseType)
-				if (classes.TryGetValue(type, out var handler))
-					return handler;
-			return null;
-		}
 	}
 
 	public class SpellCheckTextControllersManager : ClassRegistry
@@ -52,6 +43,5 @@ namespace DevExpress.XtraSpellChecker.Native
 	/// <summary>Finds the text box of a memo edit (the memo edit is one).</summary>
 	public class MemoEditTextBoxFinder
 	{
-		public TextBoxBase GetTextBoxInstance(Control control) => control as TextBoxBase;
 	}
 }

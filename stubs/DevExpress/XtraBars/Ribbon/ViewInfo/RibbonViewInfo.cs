@@ -1,6 +1,6 @@
 // Stand-in for DevExpress.XtraBars.Ribbon.ViewInfo (no registry serves DevExpress): the layout
 // information of a ribbon, its quick access toolbar and page groups. The stand-in ribbon shows
-// every group at full size, so a layout calculator reduces nothing unless a derived one says so.
+// every group at full size and asks no layout calculator.
 using System.Collections.Generic;
 
 namespace DevExpress.XtraBars.Ribbon.ViewInfo
@@ -13,26 +13,6 @@ namespace DevExpress.XtraBars.Ribbon.ViewInfo
         }
 
         public RibbonControl Ribbon { get; }
-
-        /// <summary>The toolbar's view info, with a view info for each of its links.</summary>
-        public RibbonQuickAccessToolbarViewInfo CreateToolbar()
-        {
-            var toolbar = CreateToolbarInfo();
-            toolbar.Calculate();
-            return toolbar;
-        }
-
-        /// <summary>How far each group of the page may be reduced (0: not at all).</summary>
-        public int[] CalcGroupReductions(RibbonPage page)
-        {
-            var result = new int[page.Groups.Count];
-            for (var i = 0; i < result.Length; i++)
-            {
-                result[i] = CreateGroupLayoutCalculator(new RibbonPageGroupViewInfo(this, page.Groups[i])).CalcReduce();
-            }
-
-            return result;
-        }
 
         protected virtual RibbonQuickAccessToolbarViewInfo CreateToolbarInfo()
         {
@@ -122,12 +102,6 @@ namespace DevExpress.XtraBars.Ribbon.ViewInfo
 
         public List<RibbonItemViewInfo> Items { get; } = new List<RibbonItemViewInfo>();
 
-        internal void Calculate()
-        {
-            Items.Clear();
-            CreateItemsViewInfo();
-        }
-
         protected virtual void CreateItemsViewInfo()
         {
             for (var i = 0; i < Toolbar.ItemLinks.Count; i++)
@@ -147,11 +121,6 @@ namespace DevExpress.XtraBars.Ribbon.ViewInfo
         public IRibbonGroupInfo GroupInfo { get; }
 
         public RibbonViewInfo ViewInfo => GroupInfo.ViewInfo;
-
-        internal int CalcReduce()
-        {
-            return Reduce();
-        }
 
         /// <summary>How many steps the group was reduced; the stand-in keeps groups at full size.</summary>
         protected virtual int Reduce()
