@@ -140,8 +140,6 @@ namespace DevExpress.XtraBars
         public bool AllowCollapse { get; set; }
 
         public bool AllowDelete { get; set; }
-
-        public bool MultiLine { get; set; }
     }
 
     public class BarAppearances
