@@ -269,8 +269,6 @@ namespace DevExpress.XtraScheduler
             appointment.End = RowReader.Read(row, Mappings.End) is DateTime end ? end : appointment.Start;
             appointment.Subject = RowReader.Read(row, Mappings.Subject)?.ToString();
             appointment.Description = RowReader.Read(row, Mappings.Description)?.ToString();
-            appointment.Location = RowReader.Read(row, Mappings.Location)?.ToString();
-            appointment.AllDay = RowReader.Read(row, Mappings.AllDay) is bool allDay && allDay;
             appointment.Id = RowReader.Read(row, Mappings.AppointmentId);
             appointment.ResourceId = RowReader.Read(row, Mappings.ResourceId);
             appointment.StatusKey = RowReader.Read(row, Mappings.Status);
@@ -404,19 +402,11 @@ namespace DevExpress.XtraScheduler
 
         public string Description { get; set; }
 
-        public string Location { get; set; }
-
-        public string AllDay { get; set; }
-
         public string AppointmentId { get; set; }
 
         public string ResourceId { get; set; }
 
         public string Status { get; set; }
-
-        public string Label { get; set; }
-
-        public string Type { get; set; }
 
         public string PercentComplete { get; set; }
     }
@@ -432,14 +422,11 @@ namespace DevExpress.XtraScheduler
         {
             Name = name;
             Member = member;
-            ValueType = valueType;
         }
 
         public string Name { get; }
 
         public string Member { get; }
-
-        public FieldValueType ValueType { get; }
     }
 
     public enum FieldValueType
