@@ -163,12 +163,6 @@ namespace DevExpress.XtraRichEdit
 			set { document.RtfText = value; OnDocumentLoaded(); }
 		}
 
-		public string HtmlText
-		{
-			get => document.GetHtmlText(document.Range, null, Options.Export.Html);
-			set { document.HtmlText = value; OnDocumentLoaded(); }
-		}
-
 		/// <summary>Whether the document changed since this was last set to false.</summary>
 		public new bool Modified
 		{

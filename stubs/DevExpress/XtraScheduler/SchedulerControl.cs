@@ -167,8 +167,6 @@ namespace DevExpress.XtraScheduler
 
         public WorkWeekView WorkWeekView => Views.WorkWeekView;
 
-        public MonthView MonthView => Views.MonthView;
-
         public TimelineView TimelineView => Views.TimelineView;
 
         public GanttView GanttView => Views.GanttView;

@@ -1,7 +1,6 @@
 // Stand-in for DevExpress.XtraScheduler.Forms.PageSetupForm (no registry serves DevExpress): the
 // print setup of a scheduler: a format tab (print style and the range from/to) and a resources
-// tab; a note under them (HtmlText); Preview prints the chosen style and range through the
-// scheduler's print preview.
+// tab; Preview prints the chosen style and range through the scheduler's print preview.
 using System;
 using System.Drawing;
 using System.Linq;
@@ -20,7 +19,6 @@ namespace DevExpress.XtraScheduler.Forms
         private PageSetupFormatTabControl tabFormatControl;
 #pragma warning restore IDE0044
         private readonly SchedulerControl control;
-        private readonly Label note = new Label { Dock = DockStyle.Bottom, Height = 36 };
 
         public PageSetupForm(SchedulerControl control)
         {
@@ -48,16 +46,8 @@ namespace DevExpress.XtraScheduler.Forms
             };
             buttons.Controls.AddRange(new Control[] { close, preview });
             Controls.Add(xtraTabControl);
-            Controls.Add(note);
             Controls.Add(buttons);
             CancelButton = close;
-        }
-
-        /// <summary>The note shown under the tabs.</summary>
-        public string HtmlText
-        {
-            get => note.Text;
-            set => note.Text = value;
         }
 
         protected virtual void OnSelectionPrintStyleChanged(object sender, EventArgs e)
