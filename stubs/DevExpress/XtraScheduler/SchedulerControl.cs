@@ -167,8 +167,6 @@ namespace DevExpress.XtraScheduler
 
         public WorkWeekView WorkWeekView => Views.WorkWeekView;
 
-        public MonthView MonthView => Views.MonthView;
-
         public TimelineView TimelineView => Views.TimelineView;
 
         public GanttView GanttView => Views.GanttView;
@@ -396,7 +394,7 @@ namespace DevExpress.XtraScheduler
             if (drag.Resize)
             {
                 edited.End = cell.Interval.End > source.Start ? cell.Interval.End : source.Start + ActiveView.Step;
-                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime, cell.Resource);
+                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime);
                 AppointmentResizing?.Invoke(this, args);
             }
             else
@@ -437,7 +435,7 @@ namespace DevExpress.XtraScheduler
             bool allow;
             if (drag.Resize)
             {
-                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime, cell?.Resource);
+                var args = new AppointmentResizeEventArgs(source, edited, ResizedSide.AtEndTime);
                 AppointmentResized?.Invoke(this, args);
                 allow = args.Allow;
             }
