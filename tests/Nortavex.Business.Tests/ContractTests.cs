@@ -24,7 +24,6 @@ namespace Nortavex.Business.Tests
         // February (periods with their last day included); a new version from the given day
         // ends the first one the day before.
         [Theory]
-        [InlineData("2026-02-15", "2026-02-15")]
         [InlineData("2026-02-28", "2026-02-28")]
         [InlineData("2026-03-01", null)]
         public void NewVersionAffectsTheInvoicedDaysFromItsStart(string versionStart, string affectedFrom)

@@ -473,7 +473,7 @@ WHERE CampaignTarget_Project_ID = {ID}");
             var button = MessageBoxButton.OK;
             string f1 = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignTarget_Account_ID = Account_ID AND CampaignTarget_Project_ID = " + ID + " AND CampaignTarget_AccountContact_ID IS NULL)";
             long[] targetAccountIds = BrowseMultiSelect(Business.Constants.Accounts.Groups.Accounts.Guid, f1, "", ref button, null);
-            // Any button other than None from the browse dialog is treated as cancel, and yields
+            // Any button other than OK from the browse dialog is treated as cancel, and yields
             // an empty list.
             if (button != MessageBoxButton.OK)
             {
