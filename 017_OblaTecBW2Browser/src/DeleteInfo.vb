@@ -198,23 +198,6 @@ Public Class DeleteInfo
     Public Property OwnerItemID As Long
     Public Property OwnerBusinessObjectID As Long
 
-    Private ReadOnly m_customItems As New Dictionary(Of String, Object)
-
-    ''' <summary>
-    ''' Values the items deleted in one run leave for each other (e.g. that a recurrence is being
-    ''' deleted); Nothing for a key that was not set.
-    ''' </summary>
-    Public Property CustomItem(ByVal key As String) As Object
-        Get
-            Dim value As Object = Nothing
-            m_customItems.TryGetValue(key, value)
-            Return value
-        End Get
-        Set(value As Object)
-            m_customItems(key) = value
-        End Set
-    End Property
-
     Public ReadOnly Property AdditionalDBScript As DBScript
         <System.Diagnostics.DebuggerStepThrough()> Get
             Return m_dbs

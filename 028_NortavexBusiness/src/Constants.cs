@@ -908,10 +908,10 @@ namespace Nortavex.Business
             {
                 public static readonly PropertyNameInfo DocumentStatusDimensionId = new PropertyNameInfo("SalesDocument_Status_Dimension_ID");
                 public static readonly PropertyNameInfo DocumentEditStatusDimensionId = new PropertyNameInfo("SalesDocument_Edit_Status_Dimension_ID");
-                public static readonly PropertyNameInfo ItemId = new PropertyNameInfo("SalesDocumentItem_ID");
-                public static readonly PropertyNameInfo ItemDocumentId = new PropertyNameInfo("SalesDocumentItem_SalesDocument_ID");
+                public static readonly PropertyNameInfo ItemId = new PropertyNameInfo(CustomerServices.Fields.SalesDocumentItem_ID);
+                public static readonly PropertyNameInfo ItemDocumentId = new PropertyNameInfo(CustomerServices.Fields.SalesDocumentItem_SalesDocument_ID);
                 public static readonly PropertyNameInfo ItemParentItemId = new PropertyNameInfo("SalesDocumentItem_Parent_SalesDocumentItem_ID");
-                public static readonly PropertyNameInfo ItemNodeOrder = new PropertyNameInfo("SalesDocumentItem_NodeOrder");
+                public static readonly PropertyNameInfo ItemNodeOrder = new PropertyNameInfo(CustomerServices.Fields.SalesDocumentItem_NodeOrder);
             }
             public static class Objects
             {
@@ -1513,9 +1513,6 @@ namespace Nortavex.Business
             }
         }
         /// <summary>
-        /// Contains items releated to BusinessObjects within the Nortavex.Prime\Organization module.
-        /// </summary>
-        /// <summary>
         /// Company permission clusters, the role names 016's CurrentCompanySelectorCache checks.
         /// </summary>
         public static class Companies
@@ -1526,6 +1523,9 @@ namespace Nortavex.Business
             }
         }
 
+        /// <summary>
+        /// Contains items releated to BusinessObjects within the Nortavex.Prime\Organization module.
+        /// </summary>
         public static class Organization
         {
             public static class Objects

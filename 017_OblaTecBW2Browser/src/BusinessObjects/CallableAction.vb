@@ -24,21 +24,11 @@ Namespace BusinessObjects
 
         ''' <summary>
         ''' Builds a CallableAction attribute that also names the action by a key of its own (e.g.
-        ''' "FORWARD_ATTACHMENT").
+        ''' "FORWARD_ATTACHMENT"); the action lists read only its modes.
         ''' </summary>
         Public Sub New(ActionMode As CallableActionMode, ActionKey As String)
             Me.New(ActionMode)
-            m_key = ActionKey
         End Sub
-
-        Private m_key As String
-
-        ''' <summary>The key given with the mode, or Nothing.</summary>
-        Public ReadOnly Property ActionKey As String
-            Get
-                Return m_key
-            End Get
-        End Property
 
         ''' <summary>
         ''' Returns the modes for which this function appears in the callable actions list
