@@ -56,12 +56,12 @@ Namespace BusinessObjects
 
         Friend WithEvents m_Host As FormHost
 
-        Friend m_StreamProps As Hashtable
+        Friend m_StreamProps As New Hashtable
 
         Friend m_BackGroundEditItem As BusinessItem
 
         Friend m_Attachments() As AttachmentStruct
-        Friend m_AttachmentsColl As Attachments
+        Friend m_AttachmentsColl As New Attachments(Me)
         Private m_Actions As ObjectActions
         Private m_Triggers As Triggers
         Private m_Menus As Tools.Menus
@@ -85,7 +85,7 @@ Namespace BusinessObjects
 
         Private WithEvents m_App As Application
         Friend WithEvents m_Portal As Portal
-        Private m_OnSaveDBScripts As ArrayList
+        Private m_OnSaveDBScripts As New ArrayList
         Friend m_UserSettingsWritten As Boolean
         Friend m_SqlReplacements As IReadOnlyDictionary(Of String, String)
 
@@ -123,7 +123,7 @@ Namespace BusinessObjects
         Private m_regUserEntID As Long
         Private m_pictureKey As String
         Private m_BrowseContext As BrowseContext
-        Private m_migc As List(Of MenuItemController)
+        Private m_migc As New List(Of MenuItemController)
 
         ''' <summary>
         ''' On Error Resume Next makes every failing step fall through to the next one, so this

@@ -1,0 +1,26 @@
+Imports System.Reflection
+Imports OblaTec.BW2Browser.BusinessObjects
+
+Public Class BusinessItemTests
+
+    ''' <summary>
+    ''' An item filled from the server's answer (as the portal opens it) takes the answer's
+    ''' attachments; a stream value of a stream the item does not have is left out.
+    ''' </summary>
+    <Fact>
+    Public Sub AnOpenedItemHoldsTheAttachmentsOfTheAnswer()
+        Dim request As New BusinessItemConstructor(CType(Nothing, Portal))
+        request.m_Attachments = {New BusinessItem.AttachmentStruct With {.ID = 5, .Name = "offer", .Extension = "pdf"}}
+        request.m_Values = {New BusinessItemConstructor.ValueStructure With {.Name = "Stream_Stream0", .Value = New Byte() {1}}}
+        BusinessItemConstructor.m_constructors(Threading.Thread.CurrentThread) = request
+        Try
+            Dim bi As New BusinessItem()
+            bi.m_Properties = New BusinessProperties(Nothing, bi)
+            GetType(BusinessItem).GetMethod("FillFromRequest", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(bi, {request, New Hashtable()})
+            Assert.Equal(1, bi.Attachments.Count)
+        Finally
+            BusinessItemConstructor.m_constructors.Remove(Threading.Thread.CurrentThread)
+        End Try
+    End Sub
+
+End Class
