@@ -9,7 +9,6 @@ namespace DevExpress.DataAccess
     {
         Prompt,
         LoadAsIs,
-        LoadSafely,
     }
 
     public class NotifyingCollectionChangedEventArgs<T> : EventArgs

@@ -25,7 +25,6 @@ namespace DevExpress.Utils
 
         public AppearanceObject AppearanceNormal { get; } = new AppearanceObject();
 
-        public AppearanceObject AppearanceHover { get; } = new AppearanceObject();
 
         public Image Glyph { get; set; }
     }

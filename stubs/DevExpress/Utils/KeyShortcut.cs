@@ -12,6 +12,5 @@ namespace DevExpress.Utils
 
         public Keys Key { get; }
 
-        public bool IsExist => Key != Keys.None;
     }
 }

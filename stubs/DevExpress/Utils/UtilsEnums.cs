@@ -16,7 +16,6 @@ namespace DevExpress.Utils
     public enum GroupElementLocation
     {
         Default,
-        BeforeText,
         AfterText,
     }
 

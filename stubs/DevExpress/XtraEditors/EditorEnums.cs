@@ -20,10 +20,7 @@ namespace DevExpress.XtraEditors
     public enum TileItemImageScaleMode
     {
         Default,
-        NoScale,
         Stretch,
-        ZoomInside,
-        ZoomOutside,
         Squeeze,
     }
 

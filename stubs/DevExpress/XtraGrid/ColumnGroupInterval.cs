@@ -7,8 +7,6 @@ namespace DevExpress.XtraGrid
         Default,
         Value,
         Date,
-        DateMonth,
-        DateYear,
         DateRange,
         Alphabetical,
         DisplayText,

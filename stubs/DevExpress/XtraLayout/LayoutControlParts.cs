@@ -14,11 +14,9 @@ namespace DevExpress.XtraLayout
 
         public AppearanceObject ControlDisabled { get; } = new AppearanceObject();
 
-        public AppearanceObject ControlReadOnly { get; } = new AppearanceObject();
 
         public AppearanceObject DisabledLayoutItem { get; } = new AppearanceObject();
 
-        public AppearanceObject DisabledLayoutGroupCaption { get; } = new AppearanceObject();
     }
 
     public class OptionsView
@@ -29,7 +27,6 @@ namespace DevExpress.XtraLayout
 
         public bool AlwaysScrollActiveControlIntoView { get; set; } = true;
 
-        public bool DrawItemBorders { get; set; }
     }
 
     public class OptionsCustomizationForm

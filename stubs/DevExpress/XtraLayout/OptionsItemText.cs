@@ -6,6 +6,5 @@ namespace DevExpress.XtraLayout
     {
         public int TextToControlDistance { get; set; } = 5;
 
-        public bool TextAlignModeAutoSize { get; set; }
     }
 }

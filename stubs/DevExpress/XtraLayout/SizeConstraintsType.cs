@@ -5,7 +5,6 @@ namespace DevExpress.XtraLayout
     public enum SizeConstraintsType
     {
         Default,
-        SupportHorzAlignment,
         Custom,
     }
 }

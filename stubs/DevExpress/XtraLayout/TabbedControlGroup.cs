@@ -29,11 +29,6 @@ namespace DevExpress.XtraLayout
             set => tabs.SelectedIndex = value;
         }
 
-        public LayoutControlGroup SelectedTabPage
-        {
-            get => tabs.SelectedIndex < 0 ? null : pages[tabs.SelectedIndex];
-            set => tabs.SelectedIndex = pages.IndexOf(value);
-        }
 
         public DefaultBoolean HeaderAutoFill { get; set; }
 
@@ -72,6 +67,5 @@ namespace DevExpress.XtraLayout
 
         public AppearanceObject HeaderActive { get; } = new AppearanceObject();
 
-        public AppearanceObject PageClient { get; } = new AppearanceObject();
     }
 }

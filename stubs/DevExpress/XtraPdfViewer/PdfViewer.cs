@@ -170,7 +170,6 @@ namespace DevExpress.XtraPdfViewer
         ActualSize,
         FitToWidth,
         FitToVisible,
-        PageLevel,
     }
 
     public enum PdfNavigationPaneVisibility

@@ -22,7 +22,6 @@ namespace DevExpress.XtraTreeList
 
         public bool AutoWidth { get; set; } = true;
 
-        public bool ShowRoot { get; set; } = true;
 
         /// <summary>False: no expand buttons (the tree draws no plus/minus).</summary>
         public bool ShowButtons { get; set; } = true;
@@ -54,7 +53,6 @@ namespace DevExpress.XtraTreeList
         Default,
         ShowAlways,
         ShowForFocusedRow,
-        ShowForFocusedCell,
         ShowOnlyInEditor,
     }
 
@@ -110,7 +108,6 @@ namespace DevExpress.XtraTreeList
         Cell,
         Button,
         StateImage,
-        SelectImage,
         Column,
     }
 
@@ -122,7 +119,6 @@ namespace DevExpress.XtraTreeList
 
         public HitInfoType HitInfoType { get; set; }
 
-        public bool InRow => Node != null;
     }
 
     public class GetStateImageEventArgs : EventArgs

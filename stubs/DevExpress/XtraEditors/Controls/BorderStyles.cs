@@ -8,7 +8,6 @@ namespace DevExpress.XtraEditors.Controls
         NoBorder,
         Simple,
         Flat,
-        HotFlat,
         UltraFlat,
         Style3D,
         Office2003,

@@ -31,7 +31,6 @@ namespace DevExpress.XtraEditors.Controls
         Zoom,
         Squeeze,
         StretchHorizontal,
-        StretchVertical,
     }
 
     public enum StyleIndeterminate
@@ -46,8 +45,6 @@ namespace DevExpress.XtraEditors.Controls
     {
         Default,
         Standard,
-        RadioButton,
-        SvgCheckBox,
         SvgCheckBox1,
         Custom,
     }

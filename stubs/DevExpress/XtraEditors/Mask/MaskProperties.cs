@@ -16,7 +16,6 @@ namespace DevExpress.XtraEditors.Mask
     {
         None,
         DateTime,
-        DateTimeAdvancingCaret,
         Numeric,
         RegEx,
         Regular,

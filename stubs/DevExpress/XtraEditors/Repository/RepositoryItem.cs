@@ -44,9 +44,7 @@ namespace DevExpress.XtraEditors.Repository
 
         public AppearanceObject AppearanceFocused { get; } = new AppearanceObject();
 
-        public AppearanceObject AppearanceDisabled { get; } = new AppearanceObject();
 
-        protected bool IsLoading => updateCount > 0;
 
         public void BeginUpdate()
         {
@@ -99,17 +97,7 @@ namespace DevExpress.XtraEditors.Repository
         {
         }
 
-        internal bool RaiseValidating(CancelEventArgs e)
-        {
-            Validating?.Invoke(this, e);
-            return !e.Cancel;
-        }
 
-        internal bool RaiseEditValueChanging(object sender, ChangingEventArgs e)
-        {
-            EditValueChanging?.Invoke(sender, e);
-            return !e.Cancel;
-        }
 
         internal void RaiseEditValueChanged(object sender)
         {

@@ -24,7 +24,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public object ValueChecked { get; set; } = true;
 
-        public object ValueUnchecked { get; set; } = false;
 
         public override string GetDisplayText(FormatInfo format, object editValue)
         {

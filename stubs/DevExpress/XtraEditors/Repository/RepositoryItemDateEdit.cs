@@ -37,6 +37,5 @@ namespace DevExpress.XtraEditors.Repository
         Default,
         Classic,
         Vista,
-        TouchUI,
     }
 }

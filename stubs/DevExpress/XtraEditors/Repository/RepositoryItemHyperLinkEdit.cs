@@ -6,6 +6,5 @@ namespace DevExpress.XtraEditors.Repository
     {
         public string Caption { get; set; }
 
-        public bool SingleClick { get; set; }
     }
 }

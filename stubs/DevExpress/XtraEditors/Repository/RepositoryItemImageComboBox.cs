@@ -19,7 +19,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public object SmallImages { get; set; }
 
-        public object LargeImages { get; set; }
 
         public override string GetDisplayText(FormatInfo format, object editValue)
         {

@@ -29,7 +29,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public bool UseDropDownRowsAsMaxCount { get; set; }
 
-        public int DropDownRows { get; set; } = 7;
 
         public bool ImmediatePopup { get; set; }
 

@@ -34,7 +34,6 @@ namespace DevExpress.XtraEditors.TableLayout
 
         public int ColumnIndex { get; set; }
 
-        public int RowSpan { get; set; } = 1;
 
         public int ColumnSpan { get; set; } = 1;
     }

@@ -6,9 +6,7 @@ namespace DevExpress.XtraGrid.Columns
     {
         Default,
         List,
-        CheckedList,
         Date,
-        DateSmart,
         Excel,
     }
 }

@@ -9,8 +9,5 @@ namespace DevExpress.XtraGrid.Localization
         MenuColumnClearSorting,
         MenuColumnGroup,
         MenuColumnGroupBox,
-        MenuColumnColumnCustomization,
-        MenuColumnBestFit,
-        MenuColumnFilterEditor,
     }
 }

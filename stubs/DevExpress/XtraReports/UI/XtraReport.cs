@@ -353,8 +353,6 @@ namespace DevExpress.XtraReports.UI
     {
         Horizontal,
         Vertical,
-        Slant,
-        BackSlant,
     }
 
     public class XRShape : XRControl
@@ -440,10 +438,6 @@ namespace DevExpress.XtraReports.UI
             PreviewForm.Show();
         }
 
-        public void ShowPreviewDialog()
-        {
-            PreviewForm.ShowDialog();
-        }
 
         public void Dispose()
         {

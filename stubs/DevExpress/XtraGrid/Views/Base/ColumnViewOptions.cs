@@ -56,9 +56,7 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public FindMode FindMode { get; set; }
 
-        public string FindNullPrompt { get; set; }
 
-        public int FindDelay { get; set; } = 1000;
     }
 
     public class ColumnViewOptionsFilter

@@ -6,9 +6,7 @@ namespace DevExpress.XtraGrid.Views.Base
     {
         Default,
         ShowAlways,
-        ShowForFocusedRecord,
         ShowOnlyInEditor,
-        ShowForFocusedCard,
         ShowForFocusedRow,
     }
 }

@@ -15,14 +15,11 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         Hidden,
         VisibleIfExpanded,
-        VisibleAlways,
     }
 
     [Flags]
     public enum ScrollStyleFlags
     {
         None = 0,
-        LiveVertScroll = 1,
-        LiveHorzScroll = 2,
     }
 }

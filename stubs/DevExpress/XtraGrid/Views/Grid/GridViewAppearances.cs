@@ -8,9 +8,7 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         public AppearanceObject Row { get; } = new AppearanceObject();
 
-        public AppearanceObject EvenRow { get; } = new AppearanceObject();
 
-        public AppearanceObject OddRow { get; } = new AppearanceObject();
 
         public AppearanceObject FocusedRow { get; } = new AppearanceObject();
 
@@ -22,7 +20,6 @@ namespace DevExpress.XtraGrid.Views.Grid
 
         public AppearanceObject GroupPanel { get; } = new AppearanceObject();
 
-        public AppearanceObject GroupRow { get; } = new AppearanceObject();
 
         public AppearanceObject Empty { get; } = new AppearanceObject();
 

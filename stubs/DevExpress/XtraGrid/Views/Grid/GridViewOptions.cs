@@ -20,11 +20,8 @@ namespace DevExpress.XtraGrid.Views.Grid
 
         public bool ColumnAutoWidth { get; set; } = true;
 
-        public bool EnableAppearanceEvenRow { get; set; }
 
-        public bool EnableAppearanceOddRow { get; set; }
 
-        public bool RowAutoHeight { get; set; }
 
         public bool ShowBands { get; set; } = true;
 
@@ -41,7 +38,6 @@ namespace DevExpress.XtraGrid.Views.Grid
 
         public bool AllowColumnMoving { get; set; } = true;
 
-        public bool AllowColumnResizing { get; set; } = true;
 
         public bool AllowQuickHideColumns { get; set; } = true;
 
@@ -52,10 +48,8 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         public bool EnableColumnMenu { get; set; } = true;
 
-        public bool EnableGroupPanelMenu { get; set; } = true;
 
         public bool ShowAutoFilterRowItem { get; set; } = true;
 
-        public bool ShowGroupSortSummaryItems { get; set; } = true;
     }
 }

@@ -148,11 +148,8 @@ namespace DevExpress.XtraGrid.Views.Layout
 
         public bool AllowHotTrackFields { get; set; } = true;
 
-        public bool ShowCardExpandButton { get; set; } = true;
 
-        public bool ShowCardLines { get; set; } = true;
 
-        public bool ShowFieldHints { get; set; } = true;
 
         public CardsAlignment CardsAlignment { get; set; }
 
@@ -160,7 +157,6 @@ namespace DevExpress.XtraGrid.Views.Layout
 
         public FocusRectStyle FocusRectStyle { get; set; }
 
-        public bool ShowCardFieldBorders { get; set; }
     }
 
     public enum CardsAlignment
@@ -189,7 +185,6 @@ namespace DevExpress.XtraGrid.Views.Layout
     {
         public AppearanceObject Card { get; } = new AppearanceObject();
 
-        public AppearanceObject FocusedCardCaption { get; } = new AppearanceObject();
 
         public AppearanceObject CardCaption { get; } = new AppearanceObject();
 
@@ -199,7 +194,6 @@ namespace DevExpress.XtraGrid.Views.Layout
 
         public AppearanceObject ViewBackground { get; } = new AppearanceObject();
 
-        public AppearanceObject SelectedCardCaption { get; } = new AppearanceObject();
 
         public AppearanceObject SeparatorLine { get; } = new AppearanceObject();
     }

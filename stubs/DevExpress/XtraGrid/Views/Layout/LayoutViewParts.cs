@@ -39,7 +39,6 @@ namespace DevExpress.XtraGrid.Views.Layout.ViewInfo
 
         public bool InCardCaption => HitTest == LayoutViewHitTest.CardCaption;
 
-        public bool InField => HitTest == LayoutViewHitTest.FieldValue || HitTest == LayoutViewHitTest.FieldCaption;
 
         public bool InFieldValue => HitTest == LayoutViewHitTest.FieldValue;
 

@@ -34,13 +34,10 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public Padding ItemPadding { get; set; }
 
-        public int IndentBetweenItems { get; set; }
 
         public int IndentBetweenGroups { get; set; }
 
-        public DefaultBoolean HighlightFocusedTileOnGridLoad { get; set; }
 
-        public bool ShowGroupText { get; set; } = true;
 
         public Padding GroupTextPadding { get; set; }
 
@@ -48,7 +45,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public bool StretchItems { get; set; }
 
-        public bool VerticalContentAlignment { get; set; }
     }
 
     public class TileViewOptionsKanban
@@ -63,7 +59,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public DefaultBoolean ShowGroupBackground { get; set; }
 
-        public Size GroupFooterButtonSize { get; set; }
     }
 
     public class TileViewOptionsDragDrop
@@ -77,7 +72,6 @@ namespace DevExpress.XtraGrid.Views.Tile
     {
         Default,
         UseItemBackColor,
-        UseGroupBackColor,
     }
 
     public class TileViewOptionsView
@@ -91,9 +85,7 @@ namespace DevExpress.XtraGrid.Views.Tile
     {
         public GridColumn GroupColumn { get; set; }
 
-        public GridColumn CheckedColumn { get; set; }
 
-        public GridColumn BackgroundImageColumn { get; set; }
     }
 
     public class TileViewAppearances
@@ -102,7 +94,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public AppearanceObject ItemFocused { get; } = new AppearanceObject();
 
-        public AppearanceObject ItemSelected { get; } = new AppearanceObject();
 
         public AppearanceObject ItemHovered { get; } = new AppearanceObject();
 

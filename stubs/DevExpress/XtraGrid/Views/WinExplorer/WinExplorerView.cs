@@ -98,20 +98,15 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
 
         public bool ShowViewCaption { get; set; }
 
-        public bool ShowCheckBoxes { get; set; }
 
-        public bool ShowExpandCollapseButtons { get; set; }
 
         public bool ShowDescription { get; set; }
 
-        public bool DrawCheckedItemsAsSelected { get; set; }
     }
 
     public class WinExplorerViewOptionsImageLoad
     {
-        public bool AsyncLoad { get; set; }
 
-        public bool CacheThumbnails { get; set; } = true;
 
         public DevExpress.Utils.ImageContentAnimationType AnimationType { get; set; }
     }
@@ -122,11 +117,9 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
 
         public AppearanceObject ItemHovered { get; } = new AppearanceObject();
 
-        public AppearanceObject ItemPressed { get; } = new AppearanceObject();
 
         public AppearanceObject GroupCaption { get; } = new AppearanceObject();
 
-        public AppearanceObject ViewCaption { get; } = new AppearanceObject();
 
         public AppearanceObject EmptySpace { get; } = new AppearanceObject();
     }

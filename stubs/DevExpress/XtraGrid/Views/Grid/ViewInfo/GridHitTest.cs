@@ -9,7 +9,6 @@ namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
         ColumnFilterButton,
         RowCell,
         Row,
-        RowIndicator,
         EmptyRow,
         GroupPanel,
     }
