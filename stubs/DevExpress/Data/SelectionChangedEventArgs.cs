@@ -1,5 +1,5 @@
-// Stand-in for DevExpress.Data.SelectionChangedEventArgs (no registry serves DevExpress): which
-// row's selection changed and how (Refresh: several rows).
+// Stand-in for DevExpress.Data.SelectionChangedEventArgs (no registry serves DevExpress): how
+// the selection changed (Refresh: several rows).
 using System;
 using System.ComponentModel;
 
@@ -7,15 +7,12 @@ namespace DevExpress.Data
 {
     public class SelectionChangedEventArgs : EventArgs
     {
-        public SelectionChangedEventArgs(CollectionChangeAction action, int controllerRow)
+        public SelectionChangedEventArgs(CollectionChangeAction action)
         {
             Action = action;
-            ControllerRow = controllerRow;
         }
 
         public CollectionChangeAction Action { get; }
-
-        public int ControllerRow { get; }
     }
 
     public delegate void SelectionChangedEventHandler(object sender, SelectionChangedEventArgs e);

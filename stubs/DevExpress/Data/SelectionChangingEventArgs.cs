@@ -6,8 +6,8 @@ namespace DevExpress.Data
 {
     public class SelectionChangingEventArgs : SelectionChangedEventArgs
     {
-        public SelectionChangingEventArgs(CollectionChangeAction action, int controllerRow)
-            : base(action, controllerRow)
+        public SelectionChangingEventArgs(CollectionChangeAction action)
+            : base(action)
         {
         }
 

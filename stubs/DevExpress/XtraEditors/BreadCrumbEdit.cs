@@ -34,10 +34,9 @@ namespace DevExpress.XtraEditors
                     return;
                 }
 
-                var old = selectedNode;
                 selectedNode = value;
                 ShowPath();
-                SelectedNodeChanged?.Invoke(this, new BreadCrumbSelectedNodeChangedEventArgs(old, value));
+                SelectedNodeChanged?.Invoke(this, new BreadCrumbSelectedNodeChangedEventArgs(value));
             }
         }
 

@@ -80,13 +80,10 @@ namespace DevExpress.XtraEditors
 
     public class BreadCrumbSelectedNodeChangedEventArgs : EventArgs
     {
-        public BreadCrumbSelectedNodeChangedEventArgs(BreadCrumbNode oldNode, BreadCrumbNode newNode)
+        public BreadCrumbSelectedNodeChangedEventArgs(BreadCrumbNode newNode)
         {
-            OldNode = oldNode;
             NewNode = newNode;
         }
-
-        public BreadCrumbNode OldNode { get; }
 
         public BreadCrumbNode NewNode { get; }
     }

@@ -320,7 +320,7 @@ namespace DevExpress.XtraTreeList
         {
             if (column.UnboundType != UnboundColumnType.Bound || properties.Find(column.FieldName ?? string.Empty, true) == null)
             {
-                var args = new CustomColumnDataEventArgs(column, node.SourceIndex, GetDataRecordByNode(node));
+                var args = new CustomColumnDataEventArgs(column, GetDataRecordByNode(node));
                 CustomUnboundColumnData?.Invoke(this, args);
                 return args.Value;
             }

@@ -180,16 +180,13 @@ namespace DevExpress.XtraTreeList
 
     public class CustomColumnDataEventArgs : EventArgs
     {
-        public CustomColumnDataEventArgs(TreeListColumn column, int nodeId, object row)
+        public CustomColumnDataEventArgs(TreeListColumn column, object row)
         {
             Column = column;
-            NodeID = nodeId;
             Row = row;
         }
 
         public TreeListColumn Column { get; }
-
-        public int NodeID { get; }
 
         public object Row { get; }
 

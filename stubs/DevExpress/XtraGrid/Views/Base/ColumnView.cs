@@ -201,18 +201,18 @@ namespace DevExpress.XtraGrid.Views.Base
         {
             if (GridControl != null && IsValidRowHandle(rowHandle))
             {
-                ChangeSelection(() => GridControl.Rows[rowHandle].Selected = true, CollectionChangeAction.Add, rowHandle);
+                ChangeSelection(() => GridControl.Rows[rowHandle].Selected = true, CollectionChangeAction.Add);
             }
         }
 
         public void SelectAll()
         {
-            ChangeSelection(() => GridControl?.SelectAll(), CollectionChangeAction.Refresh, InvalidRowHandle);
+            ChangeSelection(() => GridControl?.SelectAll(), CollectionChangeAction.Refresh);
         }
 
         public void ClearSelection()
         {
-            ChangeSelection(() => GridControl?.ClearSelection(), CollectionChangeAction.Refresh, InvalidRowHandle);
+            ChangeSelection(() => GridControl?.ClearSelection(), CollectionChangeAction.Refresh);
         }
 
         public void BeginSelection()
@@ -224,7 +224,7 @@ namespace DevExpress.XtraGrid.Views.Base
         {
             if (selectionLock > 0 && --selectionLock == 0)
             {
-                SelectionChanged?.Invoke(this, new SelectionChangedEventArgs(CollectionChangeAction.Refresh, InvalidRowHandle));
+                SelectionChanged?.Invoke(this, new SelectionChangedEventArgs(CollectionChangeAction.Refresh));
             }
         }
 
@@ -489,7 +489,7 @@ namespace DevExpress.XtraGrid.Views.Base
             SetFocusedRowHandle(IsValidRowHandle(current) ? current : InvalidRowHandle);
             if (selectionLock == 0)
             {
-                SelectionChanged?.Invoke(this, new SelectionChangedEventArgs(CollectionChangeAction.Refresh, InvalidRowHandle));
+                SelectionChanged?.Invoke(this, new SelectionChangedEventArgs(CollectionChangeAction.Refresh));
             }
         }
 
@@ -506,9 +506,9 @@ namespace DevExpress.XtraGrid.Views.Base
             }
         }
 
-        private void ChangeSelection(Action change, CollectionChangeAction action, int rowHandle)
+        private void ChangeSelection(Action change, CollectionChangeAction action)
         {
-            var changing = new SelectionChangingEventArgs(action, rowHandle);
+            var changing = new SelectionChangingEventArgs(action);
             SelectionChanging?.Invoke(this, changing);
             if (changing.Cancel)
             {
@@ -527,7 +527,7 @@ namespace DevExpress.XtraGrid.Views.Base
 
             if (selectionLock == 0)
             {
-                SelectionChanged?.Invoke(this, new SelectionChangedEventArgs(action, rowHandle));
+                SelectionChanged?.Invoke(this, new SelectionChangedEventArgs(action));
             }
         }
 
@@ -560,7 +560,7 @@ namespace DevExpress.XtraGrid.Views.Base
                 }
             }
 
-            FocusedRowChanged?.Invoke(this, new FocusedRowChangedEventArgs(previous, handle));
+            FocusedRowChanged?.Invoke(this, new FocusedRowChangedEventArgs(handle));
             var row = GetRow(handle);
             if (!ReferenceEquals(row, previousRow))
             {
@@ -574,7 +574,7 @@ namespace DevExpress.XtraGrid.Views.Base
             var visible = evaluator == null || evaluator.Fit(row);
             if (CustomRowFilter != null)
             {
-                var args = new RowFilterEventArgs(index, visible);
+                var args = new RowFilterEventArgs(visible);
                 CustomRowFilter(this, args);
                 if (args.Handled)
                 {

@@ -6,13 +6,10 @@ namespace DevExpress.XtraGrid.Views.Base
 {
     public class RowFilterEventArgs : EventArgs
     {
-        public RowFilterEventArgs(int listSourceRow, bool visible)
+        public RowFilterEventArgs(bool visible)
         {
-            ListSourceRow = listSourceRow;
             Visible = visible;
         }
-
-        public int ListSourceRow { get; }
 
         public bool Visible { get; set; }
 

@@ -54,7 +54,7 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
         {
             if (e.RowIndex >= 0)
             {
-                ItemDoubleClick?.Invoke(this, new WinExplorerViewItemDoubleClickEventArgs(e.RowIndex, new MouseEventArgs(e.Button, e.Clicks, e.X, e.Y, e.Delta)));
+                ItemDoubleClick?.Invoke(this, new WinExplorerViewItemDoubleClickEventArgs(e.RowIndex));
             }
         }
     }
@@ -133,15 +133,12 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
 
     public class WinExplorerViewItemDoubleClickEventArgs : EventArgs
     {
-        public WinExplorerViewItemDoubleClickEventArgs(int rowHandle, MouseEventArgs mouseInfo)
+        public WinExplorerViewItemDoubleClickEventArgs(int rowHandle)
         {
             RowHandle = rowHandle;
-            MouseInfo = mouseInfo;
         }
 
         public int RowHandle { get; }
-
-        public MouseEventArgs MouseInfo { get; }
     }
 
     public delegate void WinExplorerViewItemDoubleClickEventHandler(object sender, WinExplorerViewItemDoubleClickEventArgs e);
