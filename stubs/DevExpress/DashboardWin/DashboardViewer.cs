@@ -130,8 +130,6 @@ namespace DevExpress.DashboardWin
             ShowItems();
         }
 
-        public Dashboard Dashboard => dashboard;
-
         private void AddButton(Control parent, string text, Func<DataDashboardItem> create)
         {
             var button = new Button { Text = "Add " + text, AutoSize = true };

@@ -25,8 +25,6 @@ namespace DevExpress.Utils
 
         public AppearanceObject AppearanceNormal { get; } = new AppearanceObject();
 
-
-        public Image Glyph { get; set; }
     }
 
     public class SimpleContextButton : ContextItem

@@ -286,8 +286,6 @@ namespace DevExpress.XtraCharts
     public class XYDiagram : Diagram
     {
         public Axis AxisX { get; } = new Axis();
-
-        public Axis AxisY { get; } = new Axis();
     }
 
     public class Axis

@@ -23,8 +23,6 @@ namespace DevExpress.XtraEditors
 
         public abstract object EditValue { get; set; }
 
-        public object StyleController { get; set; }
-
         /// <summary>The WinForms control that does the editor's work.</summary>
         protected Control Inner { get; }
 

@@ -1,6 +1,6 @@
 // Stand-in for DevExpress.XtraEditors.ButtonEdit (no registry serves DevExpress): a TextEdit with
-// the buttons of its Properties shown as WinForms buttons at its right edge; a click raises
-// ButtonClick. With TextEditStyle HideTextEditor or DisableTextEditor the text is read-only.
+// the buttons of its Properties shown as WinForms buttons at its right edge; a click raises the
+// Properties' ButtonClick. With TextEditStyle HideTextEditor or DisableTextEditor the text is read-only.
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
@@ -19,12 +19,6 @@ namespace DevExpress.XtraEditors
         protected ButtonEdit(RepositoryItemButtonEdit properties)
         {
             Properties = properties;
-        }
-
-        public event ButtonPressedEventHandler ButtonClick
-        {
-            add => Properties.ButtonClick += value;
-            remove => Properties.ButtonClick -= value;
         }
 
         public new RepositoryItemButtonEdit Properties { get; }

@@ -15,8 +15,6 @@ namespace DevExpress.XtraEditors
 
         public bool AutoSizeInLayoutControl { get; set; }
 
-        public object StyleController { get; set; }
-
         public object EditValue
         {
             get => Checked;

@@ -24,8 +24,6 @@ namespace DevExpress.XtraEditors
 
         public RepositoryItemComboBox Properties { get; }
 
-        public object StyleController { get; set; }
-
         public object EditValue
         {
             get => SelectedItem ?? (DropDownStyle == ComboBoxStyle.DropDownList ? null : Text);

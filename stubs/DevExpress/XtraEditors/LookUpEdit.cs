@@ -23,8 +23,6 @@ namespace DevExpress.XtraEditors
 
         public RepositoryItemLookUpEdit Properties { get; } = new RepositoryItemLookUpEdit();
 
-        public object StyleController { get; set; }
-
         public bool PopupShowing => DroppedDown;
 
         /// <summary>NoBorder draws the list flat.</summary>

@@ -11,8 +11,6 @@ namespace DevExpress.XtraEditors
 {
     public class PictureEdit : PictureBox
     {
-        public event EventHandler EditValueChanged;
-
         public RepositoryItemPictureEdit Properties { get; } = new RepositoryItemPictureEdit();
 
         public object EditValue
@@ -21,7 +19,6 @@ namespace DevExpress.XtraEditors
             set
             {
                 Image = value is byte[] bytes && bytes.Length > 0 ? Image.FromStream(new MemoryStream(bytes)) : value as Image;
-                EditValueChanged?.Invoke(this, EventArgs.Empty);
             }
         }
 

@@ -25,8 +25,6 @@ namespace DevExpress.XtraLayout
 
         public bool EnableIndentsInGroupsWithoutBorders { get; set; }
 
-        public bool AlwaysScrollActiveControlIntoView { get; set; } = true;
-
     }
 
     public class OptionsCustomizationForm

@@ -190,8 +190,6 @@ namespace DevExpress.XtraTreeList
 
         public object Row { get; }
 
-        public bool IsGetData => true;
-
         public object Value { get; set; }
     }
 

@@ -42,11 +42,6 @@ namespace DevExpress.Utils.Drawing
             Graphics.DrawLine(pen, from, to);
         }
 
-        public void DrawString(string text, Font font, Brush brush, Rectangle bounds, StringFormat format)
-        {
-            Graphics.DrawString(text, font, brush, bounds, format);
-        }
-
         /// <summary>The size the text takes in the font, wrapped at maxWidth.</summary>
         public SizeF CalcTextSize(string text, Font font, StringFormat format, int maxWidth)
         {

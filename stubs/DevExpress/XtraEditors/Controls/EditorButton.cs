@@ -58,8 +58,6 @@ namespace DevExpress.XtraEditors.Controls
 
         public AppearanceObject Appearance { get; } = new AppearanceObject();
 
-        public AppearanceObject AppearanceHovered { get; } = new AppearanceObject();
-
         public AppearanceObject AppearancePressed { get; } = new AppearanceObject();
 
         public EditorButtonImageOptions ImageOptions { get; } = new EditorButtonImageOptions();

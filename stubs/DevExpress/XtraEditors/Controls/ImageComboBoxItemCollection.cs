@@ -29,14 +29,6 @@ namespace DevExpress.XtraEditors.Controls
             return item;
         }
 
-        public void AddRange(ImageComboBoxItem[] newItems)
-        {
-            foreach (var item in newItems)
-            {
-                items.Add(item);
-            }
-        }
-
         public bool Remove(ImageComboBoxItem item) => items.Remove(item);
 
         public void Clear() => items.Clear();

@@ -38,12 +38,5 @@ namespace DevExpress.XtraEditors.Controls
 
     public class LookUpColumnInfoCollection : Collection<LookUpColumnInfo>
     {
-        public void AddRange(LookUpColumnInfo[] columns)
-        {
-            foreach (var column in columns)
-            {
-                Add(column);
-            }
-        }
     }
 }

@@ -34,8 +34,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public BorderStyles BorderStyle { get; set; }
 
-        public ContextMenuStrip ContextMenuStrip { get; set; }
-
         public ContextMenu ContextMenu { get; set; }
 
         public AppearanceObject Appearance { get; } = new AppearanceObject();

@@ -12,12 +12,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public StyleIndeterminate NullStyle { get; set; }
 
-        public CheckBoxStyle CheckBoxStyle
-        {
-            get => CheckBoxOptions.Style;
-            set => CheckBoxOptions.Style = value;
-        }
-
         public CheckBoxOptions CheckBoxOptions { get; set; } = new CheckBoxOptions();
 
         public int RadioGroupIndex { get; set; } = -1;

@@ -21,12 +21,5 @@ namespace DevExpress.XtraEditors.Repository
 
     public class ComboBoxItemCollection : Collection<object>
     {
-        public void AddRange(object[] items)
-        {
-            foreach (var item in items)
-            {
-                Add(item);
-            }
-        }
     }
 }

@@ -22,8 +22,6 @@ namespace DevExpress.XtraGrid.Columns
 
         public LayoutViewColumn this[string fieldName] => (LayoutViewColumn)columns[fieldName];
 
-        public LayoutViewColumn ColumnByFieldName(string fieldName) => (LayoutViewColumn)columns.ColumnByFieldName(fieldName);
-
         public LayoutViewColumn ColumnByName(string name) => (LayoutViewColumn)columns.ColumnByName(name);
 
         public LayoutViewColumn AddField(string fieldName) => (LayoutViewColumn)columns.AddField(fieldName);
@@ -31,8 +29,6 @@ namespace DevExpress.XtraGrid.Columns
         public LayoutViewColumn AddVisible(string fieldName) => (LayoutViewColumn)columns.AddVisible(fieldName);
 
         public void Add(LayoutViewColumn column) => columns.Add(column);
-
-        public void AddRange(GridColumn[] items) => columns.AddRange(items);
 
         public void Clear() => columns.Clear();
 

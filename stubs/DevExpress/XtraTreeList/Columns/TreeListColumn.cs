@@ -67,8 +67,6 @@ namespace DevExpress.XtraTreeList.Columns
 
         public AppearanceObject AppearanceCell { get; } = new AppearanceObject();
 
-        public AppearanceObject AppearanceHeader { get; } = new AppearanceObject();
-
         public TreeListOptionsColumn OptionsColumn { get; } = new TreeListOptionsColumn();
 
         public TreeListColumnImageOptions ImageOptions { get; } = new TreeListColumnImageOptions();
@@ -81,10 +79,6 @@ namespace DevExpress.XtraTreeList.Columns
         public bool ReadOnly { get; set; }
 
         public bool AllowSort { get; set; } = true;
-
-        public bool AllowFocus { get; set; } = true;
-
-        public bool ShowInCustomizationForm { get; set; } = true;
 
         public bool FixedWidth { get; set; }
 

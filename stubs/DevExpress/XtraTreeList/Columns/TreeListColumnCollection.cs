@@ -19,8 +19,6 @@ namespace DevExpress.XtraTreeList.Columns
 
         public IList<TreeListColumn> VisibleColumns => this.Where(c => c.Visible).OrderBy(c => c.VisibleIndex).ToList();
 
-        public TreeListColumn ColumnByFieldName(string fieldName) => this[fieldName];
-
         public TreeListColumn AddField(string fieldName)
         {
             var column = new TreeListColumn { FieldName = fieldName, Caption = fieldName, Name = "col" + fieldName };

@@ -20,8 +20,6 @@ namespace DevExpress.XtraTreeList.Nodes
 
         public TreeListNode this[int index] => nodes[index];
 
-        public TreeListNode FirstNode => nodes.Count == 0 ? null : nodes[0];
-
         public IEnumerator<TreeListNode> GetEnumerator() => nodes.GetEnumerator();
 
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();

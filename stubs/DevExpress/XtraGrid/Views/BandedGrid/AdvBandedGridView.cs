@@ -57,8 +57,6 @@ namespace DevExpress.XtraGrid.Views.BandedGrid
         public int RowCount { get; set; } = 1;
 
         public int RowIndex { get; set; }
-
-        public int ColIndex { get; set; }
     }
 
     public class GridBand
@@ -94,7 +92,5 @@ namespace DevExpress.XtraGrid.Views.BandedGrid
         public bool AllowSize { get; set; } = true;
 
         public bool FixedWidth { get; set; }
-
-        public bool AllowMove { get; set; } = true;
     }
 }

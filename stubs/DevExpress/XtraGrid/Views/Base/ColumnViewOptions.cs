@@ -10,8 +10,6 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public bool ReadOnly { get; set; }
 
-        public bool AllowIncrementalSearch { get; set; }
-
         public DefaultBoolean AllowAddRows { get; set; } = DefaultBoolean.Default;
 
         public DefaultBoolean AllowDeleteRows { get; set; } = DefaultBoolean.Default;
@@ -51,8 +49,6 @@ namespace DevExpress.XtraGrid.Views.Base
         public bool AllowFindPanel { get; set; } = true;
 
         public bool AllowMruItems { get; set; } = true;
-
-        public bool ShowCloseButton { get; set; } = true;
 
         public FindMode FindMode { get; set; }
 

@@ -33,8 +33,6 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public AppearanceObject Appearance { get; }
 
-        public Graphics Graphics => paint.Graphics;
-
         public DevExpress.Utils.Drawing.GraphicsCache Cache => cache ?? (cache = new DevExpress.Utils.Drawing.GraphicsCache(paint.Graphics));
 
         private DevExpress.Utils.Drawing.GraphicsCache cache;

@@ -10,20 +10,12 @@ namespace DevExpress.XtraGrid.Views.Grid
 
 
 
-        public AppearanceObject FocusedRow { get; } = new AppearanceObject();
-
-        public AppearanceObject SelectedRow { get; } = new AppearanceObject();
-
-        public AppearanceObject HideSelectionRow { get; } = new AppearanceObject();
-
         public AppearanceObject HeaderPanel { get; } = new AppearanceObject();
 
         public AppearanceObject GroupPanel { get; } = new AppearanceObject();
 
 
         public AppearanceObject Empty { get; } = new AppearanceObject();
-
-        public AppearanceObject FocusedCell { get; } = new AppearanceObject();
 
         public AppearanceObject HorzLine { get; } = new AppearanceObject();
 

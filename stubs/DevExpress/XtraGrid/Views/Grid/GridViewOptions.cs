@@ -32,10 +32,6 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         public bool AllowGroup { get; set; } = true;
 
-        public bool AllowFilter { get; set; } = true;
-
-        public bool AllowSort { get; set; } = true;
-
         public bool AllowColumnMoving { get; set; } = true;
 
 

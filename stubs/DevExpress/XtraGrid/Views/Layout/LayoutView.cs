@@ -183,14 +183,6 @@ namespace DevExpress.XtraGrid.Views.Layout
 
     public class LayoutViewAppearances
     {
-        public AppearanceObject Card { get; } = new AppearanceObject();
-
-
-        public AppearanceObject CardCaption { get; } = new AppearanceObject();
-
-        public AppearanceObject FieldValue { get; } = new AppearanceObject();
-
-        public AppearanceObject FieldCaption { get; } = new AppearanceObject();
 
         public AppearanceObject ViewBackground { get; } = new AppearanceObject();
 

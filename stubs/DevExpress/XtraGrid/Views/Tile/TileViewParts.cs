@@ -64,8 +64,6 @@ namespace DevExpress.XtraGrid.Views.Tile
     public class TileViewOptionsDragDrop
     {
         public bool AllowDrag { get; set; }
-
-        public DefaultBoolean AllowDrop { get; set; }
     }
 
     public enum BackgroundColorMode
@@ -77,8 +75,6 @@ namespace DevExpress.XtraGrid.Views.Tile
     public class TileViewOptionsView
     {
         public BackgroundColorMode BackgroundColorMode { get; set; }
-
-        public bool ShowViewCaption { get; set; }
     }
 
     public class TileViewColumns
@@ -90,14 +86,8 @@ namespace DevExpress.XtraGrid.Views.Tile
 
     public class TileViewAppearances
     {
-        public AppearanceObject ItemNormal { get; } = new AppearanceObject();
-
         public AppearanceObject ItemFocused { get; } = new AppearanceObject();
 
-
-        public AppearanceObject ItemHovered { get; } = new AppearanceObject();
-
-        public AppearanceObject GroupText { get; } = new AppearanceObject();
 
         public AppearanceObject Group { get; } = new AppearanceObject();
 
@@ -167,8 +157,6 @@ namespace DevExpress.XtraGrid.Views.Tile
     {
         public AppearanceObject Normal { get; } = new AppearanceObject();
 
-        public AppearanceObject Hovered { get; } = new AppearanceObject();
-
         public AppearanceObject Selected { get; } = new AppearanceObject();
 
         public AppearanceObject Pressed { get; } = new AppearanceObject();
@@ -187,13 +175,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
     public class TileViewItemElementCollection : Collection<TileViewItemElement>
     {
-        public void AddRange(TileViewItemElement[] elements)
-        {
-            foreach (var element in elements)
-            {
-                Add(element);
-            }
-        }
     }
 
     public class TileViewItemClickEventArgs : EventArgs

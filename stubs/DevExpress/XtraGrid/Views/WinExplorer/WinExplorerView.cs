@@ -96,8 +96,6 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
     {
         public WinExplorerViewStyle Style { get; set; }
 
-        public bool ShowViewCaption { get; set; }
-
 
 
         public bool ShowDescription { get; set; }
@@ -113,12 +111,6 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
 
     public class WinExplorerViewAppearances
     {
-        public AppearanceObject ItemNormal { get; } = new AppearanceObject();
-
-        public AppearanceObject ItemHovered { get; } = new AppearanceObject();
-
-
-        public AppearanceObject GroupCaption { get; } = new AppearanceObject();
 
 
         public AppearanceObject EmptySpace { get; } = new AppearanceObject();
