@@ -84,8 +84,6 @@ namespace DevExpress.Skins
     {
         public Color BackColor { get; set; }
 
-        public Color ForeColor { get; set; }
-
         public Color SolidImageCenterColor { get; set; }
     }
 
@@ -96,12 +94,6 @@ namespace DevExpress.Skins
 
     public class SkinPaddingEdges
     {
-        public int Left { get; set; }
-
-        public int Top { get; set; }
-
-        public int Right { get; set; }
-
         public int Bottom { get; set; }
     }
 

@@ -53,8 +53,6 @@ namespace DevExpress.Spreadsheet
 		public DateTime DateTimeValue => value is DateTime t ? t : value is double d ? DateTime.FromOADate(d) : DateTime.MinValue;
 		public string TextValue => value as string;
 
-		internal object Raw => value;
-
 		public override string ToString()
 		{
 			switch (value)
@@ -101,7 +99,6 @@ namespace DevExpress.Spreadsheet
 
 		public int RowIndex { get; }
 		public int ColumnIndex { get; }
-		public Worksheet Worksheet => sheet;
 
 		public CellValue Value
 		{

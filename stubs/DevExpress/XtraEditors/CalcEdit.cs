@@ -11,11 +11,5 @@ namespace DevExpress.XtraEditors
             get => decimal.TryParse(Text, NumberStyles.Number, CultureInfo.CurrentCulture, out var value) ? (object)value : null;
             set => base.EditValue = value == null ? string.Empty : System.Convert.ToDecimal(value, CultureInfo.CurrentCulture).ToString(CultureInfo.CurrentCulture);
         }
-
-        public decimal Value
-        {
-            get => EditValue is decimal value ? value : 0m;
-            set => EditValue = value;
-        }
     }
 }

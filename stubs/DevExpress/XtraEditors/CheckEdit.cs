@@ -1,5 +1,5 @@
 // Stand-in for DevExpress.XtraEditors.CheckEdit (no registry serves DevExpress): a WinForms
-// CheckBox; EditValue is the checked state. Check edits of one radio group check one at a time.
+// CheckBox; EditValueChanged follows the checked state. Check edits of one radio group check one at a time.
 using System;
 using System.Linq;
 using System.Windows.Forms;
@@ -14,12 +14,6 @@ namespace DevExpress.XtraEditors
         public RepositoryItemCheckEdit Properties { get; } = new RepositoryItemCheckEdit();
 
         public bool AutoSizeInLayoutControl { get; set; }
-
-        public object EditValue
-        {
-            get => Checked;
-            set => Checked = value is bool b ? b : value != null && value != DBNull.Value && Convert.ToBoolean(value);
-        }
 
         protected override void OnHandleCreated(EventArgs e)
         {

@@ -1,5 +1,5 @@
 // Stand-in for DevExpress.XtraEditors.FormIconOptions (no registry serves DevExpress): the icon of
-// an XtraForm, given as an Icon or an Image.
+// an XtraForm, given as an Icon.
 using System.Drawing;
 using System.Windows.Forms;
 
@@ -8,7 +8,6 @@ namespace DevExpress.XtraEditors
     public class FormIconOptions
     {
         private readonly Form form;
-        private Image image;
 
         internal FormIconOptions(Form form)
         {
@@ -19,19 +18,6 @@ namespace DevExpress.XtraEditors
         {
             get => form.Icon;
             set => form.Icon = value;
-        }
-
-        public Image Image
-        {
-            get => image;
-            set
-            {
-                image = value;
-                if (value is Bitmap bitmap)
-                {
-                    form.Icon = Icon.FromHandle(bitmap.GetHicon());
-                }
-            }
         }
     }
 }

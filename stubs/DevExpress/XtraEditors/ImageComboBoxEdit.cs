@@ -1,5 +1,5 @@
 // Stand-in for DevExpress.XtraEditors.ImageComboBoxEdit (no registry serves DevExpress): a combo
-// box of image combo box items; EditValue is the selected item's value.
+// box of image combo box items.
 using System;
 using System.Linq;
 using DevExpress.XtraEditors.Controls;
@@ -15,11 +15,5 @@ namespace DevExpress.XtraEditors
         }
 
         public new RepositoryItemImageComboBox Properties => (RepositoryItemImageComboBox)base.Properties;
-
-        public new object EditValue
-        {
-            get => (SelectedItem as ImageComboBoxItem)?.Value;
-            set => base.EditValue = Properties.Items.FirstOrDefault(i => Equals(i.Value, value));
-        }
     }
 }

@@ -1,5 +1,5 @@
 // Stand-in for DevExpress.XtraEditors.PictureEdit (no registry serves DevExpress): a WinForms
-// PictureBox; EditValue is its image (an Image, or the bytes of one).
+// PictureBox whose Properties.SizeMode sizes its image.
 using System;
 using System.Drawing;
 using System.IO;
@@ -12,15 +12,6 @@ namespace DevExpress.XtraEditors
     public class PictureEdit : PictureBox
     {
         public RepositoryItemPictureEdit Properties { get; } = new RepositoryItemPictureEdit();
-
-        public object EditValue
-        {
-            get => Image;
-            set
-            {
-                Image = value is byte[] bytes && bytes.Length > 0 ? Image.FromStream(new MemoryStream(bytes)) : value as Image;
-            }
-        }
 
         protected override void OnPaint(PaintEventArgs pe)
         {

@@ -26,12 +26,6 @@ namespace DevExpress.XtraEditors
             set => bar.Value = Math.Max(bar.Minimum, Math.Min(value, Math.Max(bar.Minimum, bar.Maximum - bar.LargeChange + 1)));
         }
 
-        public int Minimum
-        {
-            get => bar.Minimum;
-            set => bar.Minimum = value;
-        }
-
         public int Maximum
         {
             get => bar.Maximum;

@@ -34,12 +34,6 @@ namespace DevExpress.XtraEditors
             }
         }
 
-        public decimal Value
-        {
-            get => numeric.Value;
-            set => EditValue = value;
-        }
-
         public RepositoryItemSpinEdit Properties { get; }
     }
 }

@@ -29,8 +29,6 @@ namespace DevExpress.XtraPdfViewer
 
         public string DocumentFilePath { get; private set; }
 
-        public int PageCount => pageSizes.Count;
-
         public PdfNavigationPaneVisibility NavigationPaneInitialVisibility { get; set; }
 
         /// <summary>The zoom in percent (100: actual size).</summary>

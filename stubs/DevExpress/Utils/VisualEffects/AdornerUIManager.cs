@@ -28,12 +28,6 @@ namespace DevExpress.Utils.VisualEffects
             Refresh();
         }
 
-        public void Hide()
-        {
-            shown = false;
-            Refresh();
-        }
-
         /// <summary>Repaints the targets of the elements.</summary>
         public void Refresh()
         {

@@ -71,8 +71,6 @@ namespace DevExpress.XtraEditors.Controls
     public class EditorButtonImageOptions
     {
         public System.Drawing.Image Image { get; set; }
-
-        public DevExpress.XtraEditors.ImageLocation Location { get; set; }
     }
 
     public class EditorButtonCollection : System.Collections.ObjectModel.Collection<EditorButton>

@@ -33,8 +33,6 @@ namespace DevExpress.XtraEditors.Controls
 
         public void Clear() => items.Clear();
 
-        public ImageComboBoxItem GetItem(object value) => this.FirstOrDefault(i => Equals(i.Value, value));
-
         public IEnumerator<ImageComboBoxItem> GetEnumerator() => items.OfType<ImageComboBoxItem>().GetEnumerator();
 
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();

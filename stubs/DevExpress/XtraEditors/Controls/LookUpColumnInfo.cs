@@ -32,8 +32,6 @@ namespace DevExpress.XtraEditors.Controls
         public string Caption { get; set; }
 
         public int Width { get; set; }
-
-        public bool Visible { get; set; } = true;
     }
 
     public class LookUpColumnInfoCollection : Collection<LookUpColumnInfo>

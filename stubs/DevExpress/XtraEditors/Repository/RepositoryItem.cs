@@ -57,20 +57,6 @@ namespace DevExpress.XtraEditors.Repository
             }
         }
 
-        /// <summary>Takes over the settings of another item of the same kind.</summary>
-        public virtual void Assign(RepositoryItem item)
-        {
-            if (item == null)
-            {
-                return;
-            }
-
-            ReadOnly = item.ReadOnly;
-            AllowFocused = item.AllowFocused;
-            NullText = item.NullText;
-            BorderStyle = item.BorderStyle;
-        }
-
         /// <summary>The text a cell using this item shows for the value.</summary>
         public virtual string GetDisplayText(FormatInfo format, object editValue)
         {

@@ -4,7 +4,5 @@ namespace DevExpress.XtraEditors.Repository
 {
     public class RepositoryItemHyperLinkEdit : RepositoryItemButtonEdit
     {
-        public string Caption { get; set; }
-
     }
 }

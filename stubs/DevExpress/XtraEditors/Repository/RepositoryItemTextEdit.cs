@@ -78,8 +78,6 @@ namespace DevExpress.XtraEditors.Repository
             }
         }
 
-        public int MaxLength { get; set; }
-
         public TextEditStyles TextEditStyle { get; set; }
 
         public FormatInfo DisplayFormat { get; } = new FormatInfo();

@@ -12,8 +12,6 @@ namespace DevExpress.XtraEditors.TableLayout
     public class TableDefinitionLength
     {
         public double Value { get; set; }
-
-        public TableDefinitionLengthType Type { get; set; }
     }
 
     public class TableRowDefinition

@@ -127,8 +127,6 @@ namespace DevExpress.XtraGrid.Columns
 
         public GridColumnImageOptions ImageOptions { get; } = new GridColumnImageOptions();
 
-        public object Tag { get; set; }
-
         public override string ToString() => Caption ?? FieldName;
 
         internal void SetSort(ColumnSortOrder order, int index)

@@ -25,12 +25,6 @@ namespace DevExpress.XtraLayout.Utils
 
         public int Bottom { get; set; }
 
-        public int All
-        {
-            get => Left == Right && Left == Top && Left == Bottom ? Left : -1;
-            set => Left = Right = Top = Bottom = value;
-        }
-
         public static implicit operator System.Windows.Forms.Padding(Padding p) => new System.Windows.Forms.Padding(p.Left, p.Top, p.Right, p.Bottom);
     }
 }

@@ -184,8 +184,6 @@ namespace DevExpress.XtraReports.UI
 
     public abstract class XRControl
     {
-        public string Name { get; set; }
-
         public object Tag { get; set; }
 
         internal Band Parent { get; set; }

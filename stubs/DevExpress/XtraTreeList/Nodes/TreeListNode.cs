@@ -46,8 +46,6 @@ namespace DevExpress.XtraTreeList.Nodes
 
         public bool HasChildren => Nodes.Count > 0;
 
-        public object Tag { get; set; }
-
         internal int SourceIndex { get; }
 
         internal TreeNode TreeNode { get; }

@@ -55,21 +55,15 @@ namespace DevExpress.XtraGrid.Views.BandedGrid
     public class BandedGridColumn : GridColumn
     {
         public int RowCount { get; set; } = 1;
-
-        public int RowIndex { get; set; }
     }
 
     public class GridBand
     {
         public string Name { get; set; }
 
-        public string Caption { get; set; }
-
         public int VisibleIndex { get; set; }
 
         public int Width { get; set; }
-
-        public bool Visible { get; set; } = true;
 
         public Collection<BandedGridColumn> Columns { get; } = new Collection<BandedGridColumn>();
 

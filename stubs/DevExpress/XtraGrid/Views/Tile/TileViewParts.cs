@@ -28,8 +28,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public int ColumnCount { get; set; }
 
-        public Orientation Orientation { get; set; }
-
         public Padding Padding { get; set; }
 
         public Padding ItemPadding { get; set; }
@@ -103,8 +101,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public object GroupValue { get; set; }
 
-        public bool Visible { get; set; } = true;
-
         public KanbanGroupFooterButton FooterButton { get; } = new KanbanGroupFooterButton();
     }
 
@@ -142,8 +138,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public bool ImageVisible { get; set; } = true;
 
-        public bool Visible { get; set; } = true;
-
         public DevExpress.XtraEditors.TileItemContentAlignment TextAlignment { get; set; }
 
         public AnchorAlignment AnchorAlignment { get; set; }
@@ -156,10 +150,6 @@ namespace DevExpress.XtraGrid.Views.Tile
     public class TileItemElementAppearances
     {
         public AppearanceObject Normal { get; } = new AppearanceObject();
-
-        public AppearanceObject Selected { get; } = new AppearanceObject();
-
-        public AppearanceObject Pressed { get; } = new AppearanceObject();
     }
 
     public class TileItemElementImageOptions
@@ -191,8 +181,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
     public class TileViewItem
     {
-        public string Name { get; set; }
-
         public TileViewItemElementCollection Elements { get; } = new TileViewItemElementCollection();
     }
 

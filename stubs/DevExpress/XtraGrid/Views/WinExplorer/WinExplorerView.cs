@@ -98,8 +98,6 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
 
 
 
-        public bool ShowDescription { get; set; }
-
     }
 
     public class WinExplorerViewOptionsImageLoad

@@ -21,8 +21,6 @@ namespace DevExpress.XtraGrid.Views.Layout.Events
         public GridColumn Column { get; }
 
         public object Value { get; }
-
-        public bool Handled { get; set; }
     }
 
     public delegate void FieldValueClickEventHandler(object sender, FieldValueClickEventArgs e);
