@@ -11,12 +11,7 @@ namespace DevExpress.Skins
     public enum SkinProductId
     {
         Common,
-        Editors,
-        Bars,
         Ribbon,
-        Grid,
-        Docking,
-        Form,
     }
 
     public class SkinManager

@@ -4,8 +4,6 @@ namespace DevExpress.Utils
     public enum Locations
     {
         Default,
-        Top,
-        Left,
         Bottom,
         Right,
     }

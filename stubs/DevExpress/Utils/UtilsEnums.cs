@@ -23,14 +23,11 @@ namespace DevExpress.Utils
     {
         Auto,
         Visible,
-        Hidden,
     }
 
     public enum ContextItemPosition
     {
         Default,
-        Near,
-        Center,
         Far,
     }
 
@@ -38,39 +35,28 @@ namespace DevExpress.Utils
     {
         Top,
         Bottom,
-        Left,
-        Right,
-        Center,
     }
 
     public enum AnchorAlignment
     {
         Default,
-        Left,
-        Top,
         Right,
-        Bottom,
     }
 
     public enum ToolTipAnchor
     {
         Default,
-        Object,
-        Cursor,
     }
 
     public enum ImageContentAnimationType
     {
         None,
         Slide,
-        Fade,
     }
 
     public enum GroupStyle
     {
         Inherited,
-        Title,
-        Light,
         Card,
     }
 }

@@ -193,10 +193,6 @@ namespace DevExpress.XtraCharts
     {
         None,
         Average,
-        Sum,
-        Minimum,
-        Maximum,
-        Count,
     }
 
     public class Series

@@ -6,35 +6,27 @@ namespace DevExpress.XtraEditors
     {
         Default,
         TopLeft,
-        TopCenter,
-        TopRight,
         MiddleLeft,
         MiddleCenter,
         MiddleRight,
         BottomLeft,
-        BottomCenter,
-        BottomRight,
-        Manual,
     }
 
     public enum TileItemImageScaleMode
     {
         Default,
-        Stretch,
         Squeeze,
     }
 
     public enum TileItemBorderVisibility
     {
         Auto,
-        Always,
         Never,
     }
 
     public enum LabelAutoSizeMode
     {
         Default,
-        None,
         Horizontal,
         Vertical,
     }
@@ -43,13 +35,6 @@ namespace DevExpress.XtraEditors
     {
         Default,
         TopLeft,
-        TopCenter,
-        TopRight,
-        MiddleLeft,
         MiddleCenter,
-        MiddleRight,
-        BottomLeft,
-        BottomCenter,
-        BottomRight,
     }
 }

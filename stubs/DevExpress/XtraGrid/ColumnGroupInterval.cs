@@ -6,9 +6,5 @@ namespace DevExpress.XtraGrid
     {
         Default,
         Value,
-        Date,
-        DateRange,
-        Alphabetical,
-        DisplayText,
     }
 }

@@ -5,8 +5,6 @@ namespace DevExpress.XtraGrid
     public enum ColumnSortMode
     {
         Default,
-        Value,
         DisplayText,
-        Custom,
     }
 }

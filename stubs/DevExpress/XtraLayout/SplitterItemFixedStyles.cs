@@ -6,6 +6,5 @@ namespace DevExpress.XtraLayout
     {
         None,
         LeftTop,
-        RightBottom,
     }
 }

@@ -336,9 +336,7 @@ namespace DevExpress.XtraMap
     public enum MapItemType
     {
         Unknown,
-        Dot,
         Pushpin,
-        Custom,
     }
 
     public struct GeoPoint

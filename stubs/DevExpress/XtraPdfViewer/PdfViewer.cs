@@ -173,8 +173,6 @@ namespace DevExpress.XtraPdfViewer
     public enum PdfNavigationPaneVisibility
     {
         Default,
-        Visible,
         Hidden,
-        Collapsed,
     }
 }

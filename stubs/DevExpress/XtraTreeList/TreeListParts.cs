@@ -43,7 +43,6 @@ namespace DevExpress.XtraTreeList
     public enum ScrollVisibility
     {
         Auto,
-        Always,
         Never,
     }
 
@@ -53,7 +52,6 @@ namespace DevExpress.XtraTreeList
         Default,
         ShowAlways,
         ShowForFocusedRow,
-        ShowOnlyInEditor,
     }
 
     public class TreeListOptionsBehavior
@@ -68,7 +66,6 @@ namespace DevExpress.XtraTreeList
     public enum TreeListMultiSelectMode
     {
         RowSelect,
-        CellSelect,
     }
 
     public class TreeListOptionsSelection
@@ -108,7 +105,6 @@ namespace DevExpress.XtraTreeList
         Cell,
         Button,
         StateImage,
-        Column,
     }
 
     public class TreeListHitInfo

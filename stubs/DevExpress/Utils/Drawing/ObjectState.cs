@@ -8,9 +8,7 @@ namespace DevExpress.Utils.Drawing
     public enum ObjectState
     {
         Normal = 0,
-        Hot = 1,
         Pressed = 2,
-        Disabled = 4,
         Selected = 8,
     }
 }

@@ -9,7 +9,5 @@ namespace DevExpress.XtraEditors.Controls
         Simple,
         Flat,
         UltraFlat,
-        Style3D,
-        Office2003,
     }
 }

@@ -5,14 +5,12 @@ namespace DevExpress.XtraEditors.Controls
     public enum ButtonPredefines
     {
         Glyph,
-        Ellipsis,
         Combo,
         DropDown,
         Close,
         Delete,
         Search,
         Clear,
-        OK,
         Plus,
         Minus,
     }
@@ -28,24 +26,18 @@ namespace DevExpress.XtraEditors.Controls
     {
         Clip,
         Stretch,
-        Zoom,
         Squeeze,
-        StretchHorizontal,
     }
 
     public enum StyleIndeterminate
     {
         Unchecked,
-        Checked,
         Grayed,
-        Inactive,
     }
 
     public enum CheckBoxStyle
     {
         Default,
-        Standard,
         SvgCheckBox1,
-        Custom,
     }
 }

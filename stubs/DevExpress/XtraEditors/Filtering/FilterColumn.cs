@@ -10,9 +10,6 @@ namespace DevExpress.XtraEditors.Filtering
     {
         Generic,
         String,
-        DateTime,
-        Blob,
-        Lookup,
     }
 
     public abstract class FilterColumn

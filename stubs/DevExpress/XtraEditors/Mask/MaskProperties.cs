@@ -15,11 +15,6 @@ namespace DevExpress.XtraEditors.Mask
     public enum MaskType
     {
         None,
-        DateTime,
         Numeric,
-        RegEx,
-        Regular,
-        Simple,
-        Custom,
     }
 }

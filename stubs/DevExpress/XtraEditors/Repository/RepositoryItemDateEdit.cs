@@ -35,7 +35,6 @@ namespace DevExpress.XtraEditors.Repository
     public enum CalendarView
     {
         Default,
-        Classic,
         Vista,
     }
 }

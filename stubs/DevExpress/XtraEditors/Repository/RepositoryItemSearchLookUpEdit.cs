@@ -36,7 +36,6 @@ namespace DevExpress.XtraEditors.Repository
     public enum GridLookUpViewType
     {
         Default,
-        GridView,
         TileView,
     }
 }

@@ -5,8 +5,6 @@ namespace DevExpress.XtraEditors.TableLayout
     public enum TableDefinitionLengthType
     {
         Star,
-        Pixel,
-        AutoSize,
     }
 
     public class TableDefinitionLength

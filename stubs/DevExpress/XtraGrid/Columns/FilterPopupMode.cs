@@ -6,7 +6,5 @@ namespace DevExpress.XtraGrid.Columns
     {
         Default,
         List,
-        Date,
-        Excel,
     }
 }

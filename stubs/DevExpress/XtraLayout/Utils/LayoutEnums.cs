@@ -5,7 +5,6 @@ namespace DevExpress.XtraLayout.Utils
     public enum MoveType
     {
         Inside,
-        Outside,
     }
 
     public enum InsertLocation

@@ -6,11 +6,6 @@ namespace DevExpress.XtraTreeList.Data
     public enum UnboundColumnType
     {
         Bound,
-        Integer,
-        Decimal,
-        DateTime,
-        String,
-        Boolean,
         Object,
     }
 }

@@ -10,9 +10,7 @@ namespace DevExpress.XtraTreeList.Menu
     public enum TreeListMenuType
     {
         User,
-        Column,
         Node,
-        Summary,
     }
 
     public class TreeListMenu : DXPopupMenu

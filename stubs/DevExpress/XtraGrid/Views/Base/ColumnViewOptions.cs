@@ -71,7 +71,6 @@ namespace DevExpress.XtraGrid.Views.Base
     public enum FindMode
     {
         Default,
-        Always,
         FindClick,
     }
 }

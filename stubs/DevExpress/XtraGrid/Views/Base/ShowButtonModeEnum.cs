@@ -6,7 +6,6 @@ namespace DevExpress.XtraGrid.Views.Base
     {
         Default,
         ShowAlways,
-        ShowOnlyInEditor,
         ShowForFocusedRow,
     }
 }

@@ -5,7 +5,6 @@ namespace DevExpress.XtraGrid.Views.Base
     public enum ScrollVisibility
     {
         Auto,
-        Always,
         Never,
     }
 }

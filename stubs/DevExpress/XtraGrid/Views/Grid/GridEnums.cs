@@ -7,7 +7,6 @@ namespace DevExpress.XtraGrid.Views.Grid
     public enum GridMultiSelectMode
     {
         RowSelect,
-        CellSelect,
         CheckBoxRowSelect,
     }
 

@@ -163,7 +163,6 @@ namespace DevExpress.XtraGrid.Views.Layout
     {
         Center,
         Near,
-        Far,
     }
 
     public enum FocusRectStyle

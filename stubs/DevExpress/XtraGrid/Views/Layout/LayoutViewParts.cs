@@ -19,10 +19,8 @@ namespace DevExpress.XtraGrid.Views.Layout.ViewInfo
     public enum LayoutViewHitTest
     {
         None,
-        Card,
         CardCaption,
         FieldValue,
-        FieldCaption,
     }
 
     public class LayoutViewHitInfo

@@ -14,7 +14,6 @@ namespace DevExpress.XtraGrid.Views.Tile
     public enum TileViewLayoutMode
     {
         Default,
-        List,
         Kanban,
     }
 

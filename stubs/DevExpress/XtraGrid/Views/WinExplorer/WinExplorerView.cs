@@ -89,7 +89,6 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
         Small,
         Tiles,
         List,
-        Content,
     }
 
     public class WinExplorerViewOptionsView

@@ -8,8 +8,6 @@ namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
         Column,
         ColumnFilterButton,
         RowCell,
-        Row,
         EmptyRow,
-        GroupPanel,
     }
 }

@@ -8,7 +8,6 @@ namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
     public enum GridRowCellState
     {
         Default = 0,
-        Dirty = 1,
         Focused = 2,
         Selected = 4,
         GridFocused = 8,
