@@ -24,7 +24,6 @@ namespace DevExpress.Utils
         public ContextItemAlignmentOptions AlignmentOptions { get; } = new ContextItemAlignmentOptions();
 
         public AppearanceObject AppearanceNormal { get; } = new AppearanceObject();
-
     }
 
     public class SimpleContextButton : ContextItem

@@ -11,6 +11,5 @@ namespace DevExpress.Utils
         }
 
         public Keys Key { get; }
-
     }
 }

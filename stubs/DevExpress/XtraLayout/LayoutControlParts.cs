@@ -14,9 +14,7 @@ namespace DevExpress.XtraLayout
 
         public AppearanceObject ControlDisabled { get; } = new AppearanceObject();
 
-
         public AppearanceObject DisabledLayoutItem { get; } = new AppearanceObject();
-
     }
 
     public class OptionsView
@@ -24,7 +22,6 @@ namespace DevExpress.XtraLayout
         public bool UseDefaultDragAndDropRendering { get; set; } = true;
 
         public bool EnableIndentsInGroupsWithoutBorders { get; set; }
-
     }
 
     public class OptionsCustomizationForm

@@ -5,6 +5,5 @@ namespace DevExpress.XtraLayout
     public class OptionsItemText
     {
         public int TextToControlDistance { get; set; } = 5;
-
     }
 }

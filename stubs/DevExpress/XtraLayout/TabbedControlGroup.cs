@@ -29,7 +29,6 @@ namespace DevExpress.XtraLayout
             set => tabs.SelectedIndex = value;
         }
 
-
         public DefaultBoolean HeaderAutoFill { get; set; }
 
         public AppearanceObject AppearanceGroup { get; } = new AppearanceObject();
@@ -66,6 +65,5 @@ namespace DevExpress.XtraLayout
         public AppearanceObject Header { get; } = new AppearanceObject();
 
         public AppearanceObject HeaderActive { get; } = new AppearanceObject();
-
     }
 }

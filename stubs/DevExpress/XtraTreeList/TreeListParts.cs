@@ -22,7 +22,6 @@ namespace DevExpress.XtraTreeList
 
         public bool AutoWidth { get; set; } = true;
 
-
         /// <summary>False: no expand buttons (the tree draws no plus/minus).</summary>
         public bool ShowButtons { get; set; } = true;
 
@@ -114,7 +113,6 @@ namespace DevExpress.XtraTreeList
         public TreeListColumn Column { get; set; }
 
         public HitInfoType HitInfoType { get; set; }
-
     }
 
     public class GetStateImageEventArgs : EventArgs

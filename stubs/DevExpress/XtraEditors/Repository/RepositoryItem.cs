@@ -42,8 +42,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public AppearanceObject AppearanceFocused { get; } = new AppearanceObject();
 
-
-
         public void BeginUpdate()
         {
             updateCount++;
@@ -80,8 +78,6 @@ namespace DevExpress.XtraEditors.Repository
         protected virtual void Dispose(bool disposing)
         {
         }
-
-
 
         internal void RaiseEditValueChanged(object sender)
         {

@@ -18,7 +18,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public object ValueChecked { get; set; } = true;
 
-
         public override string GetDisplayText(FormatInfo format, object editValue)
         {
             if (editValue == null || editValue == DBNull.Value)

@@ -19,7 +19,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public object SmallImages { get; set; }
 
-
         public override string GetDisplayText(FormatInfo format, object editValue)
         {
             var item = Items.FirstOrDefault(i => Equals(i.Value, editValue) || (editValue != null && i.Value != null && Equals(Convert.ToString(i.Value), Convert.ToString(editValue))));

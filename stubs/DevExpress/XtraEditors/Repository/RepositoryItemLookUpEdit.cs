@@ -29,7 +29,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public bool UseDropDownRowsAsMaxCount { get; set; }
 
-
         public bool ImmediatePopup { get; set; }
 
         /// <summary>Sizes the drop-down columns to their contents (the stand-in's list sizes itself).</summary>

@@ -2,11 +2,6 @@
 // columns and spans of a tile's table layout.
 namespace DevExpress.XtraEditors.TableLayout
 {
-    public enum TableDefinitionLengthType
-    {
-        Star,
-    }
-
     public class TableDefinitionLength
     {
         public double Value { get; set; }
@@ -29,7 +24,6 @@ namespace DevExpress.XtraEditors.TableLayout
         public int RowIndex { get; set; }
 
         public int ColumnIndex { get; set; }
-
 
         public int ColumnSpan { get; set; } = 1;
     }

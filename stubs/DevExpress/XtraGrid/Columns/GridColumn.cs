@@ -112,7 +112,6 @@ namespace DevExpress.XtraGrid.Columns
 
         public UnboundColumnType UnboundType { get; set; }
 
-
         public FormatInfo DisplayFormat { get; } = new FormatInfo();
 
         public RepositoryItem ColumnEdit { get; set; }

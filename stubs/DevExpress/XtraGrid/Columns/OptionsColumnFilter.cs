@@ -6,7 +6,6 @@ namespace DevExpress.XtraGrid.Columns
     {
         public bool AllowFilter { get; set; } = true;
 
-
         public FilterPopupMode FilterPopupMode { get; set; }
     }
 }

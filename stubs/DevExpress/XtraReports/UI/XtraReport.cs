@@ -436,7 +436,6 @@ namespace DevExpress.XtraReports.UI
             PreviewForm.Show();
         }
 
-
         public void Dispose()
         {
             previewForm?.Dispose();

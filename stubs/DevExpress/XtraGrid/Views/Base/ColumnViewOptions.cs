@@ -51,8 +51,6 @@ namespace DevExpress.XtraGrid.Views.Base
         public bool AllowMruItems { get; set; } = true;
 
         public FindMode FindMode { get; set; }
-
-
     }
 
     public class ColumnViewOptionsFilter

@@ -23,7 +23,6 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public bool IsGetData { get; }
 
-
         public object Value { get; set; }
     }
 

@@ -8,12 +8,9 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         public AppearanceObject Row { get; } = new AppearanceObject();
 
-
-
         public AppearanceObject HeaderPanel { get; } = new AppearanceObject();
 
         public AppearanceObject GroupPanel { get; } = new AppearanceObject();
-
 
         public AppearanceObject Empty { get; } = new AppearanceObject();
 

@@ -20,9 +20,6 @@ namespace DevExpress.XtraGrid.Views.Grid
 
         public bool ColumnAutoWidth { get; set; } = true;
 
-
-
-
         public bool ShowBands { get; set; } = true;
 
         public GroupFooterShowMode GroupFooterShowMode { get; set; } = GroupFooterShowMode.VisibleIfExpanded;
@@ -34,7 +31,6 @@ namespace DevExpress.XtraGrid.Views.Grid
 
         public bool AllowColumnMoving { get; set; } = true;
 
-
         public bool AllowQuickHideColumns { get; set; } = true;
 
         public DevExpress.Utils.DefaultBoolean AllowMergedGrouping { get; set; } = DevExpress.Utils.DefaultBoolean.Default;
@@ -44,8 +40,6 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         public bool EnableColumnMenu { get; set; } = true;
 
-
         public bool ShowAutoFilterRowItem { get; set; } = true;
-
     }
 }

@@ -148,15 +148,11 @@ namespace DevExpress.XtraGrid.Views.Layout
 
         public bool AllowHotTrackFields { get; set; } = true;
 
-
-
-
         public CardsAlignment CardsAlignment { get; set; }
 
         public ContentAlignment ContentAlignment { get; set; } = ContentAlignment.TopLeft;
 
         public FocusRectStyle FocusRectStyle { get; set; }
-
     }
 
     public enum CardsAlignment
@@ -182,9 +178,7 @@ namespace DevExpress.XtraGrid.Views.Layout
 
     public class LayoutViewAppearances
     {
-
         public AppearanceObject ViewBackground { get; } = new AppearanceObject();
-
 
         public AppearanceObject SeparatorLine { get; } = new AppearanceObject();
     }

@@ -37,7 +37,6 @@ namespace DevExpress.XtraGrid.Views.Layout.ViewInfo
 
         public bool InCardCaption => HitTest == LayoutViewHitTest.CardCaption;
 
-
         public bool InFieldValue => HitTest == LayoutViewHitTest.FieldValue;
 
         /// <summary>The view that was hit.</summary>

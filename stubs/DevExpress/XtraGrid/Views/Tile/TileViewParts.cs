@@ -31,17 +31,13 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public Padding ItemPadding { get; set; }
 
-
         public int IndentBetweenGroups { get; set; }
-
-
 
         public Padding GroupTextPadding { get; set; }
 
         public DevExpress.XtraEditors.TileItemBorderVisibility ItemBorderVisibility { get; set; }
 
         public bool StretchItems { get; set; }
-
     }
 
     public class TileViewOptionsKanban
@@ -55,7 +51,6 @@ namespace DevExpress.XtraGrid.Views.Tile
         public List<KanbanGroup> Groups { get; } = new List<KanbanGroup>();
 
         public DefaultBoolean ShowGroupBackground { get; set; }
-
     }
 
     public class TileViewOptionsDragDrop
@@ -77,14 +72,11 @@ namespace DevExpress.XtraGrid.Views.Tile
     public class TileViewColumns
     {
         public GridColumn GroupColumn { get; set; }
-
-
     }
 
     public class TileViewAppearances
     {
         public AppearanceObject ItemFocused { get; } = new AppearanceObject();
-
 
         public AppearanceObject Group { get; } = new AppearanceObject();
 

@@ -94,22 +94,15 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
     public class WinExplorerViewOptionsView
     {
         public WinExplorerViewStyle Style { get; set; }
-
-
-
     }
 
     public class WinExplorerViewOptionsImageLoad
     {
-
-
         public DevExpress.Utils.ImageContentAnimationType AnimationType { get; set; }
     }
 
     public class WinExplorerViewAppearances
     {
-
-
         public AppearanceObject EmptySpace { get; } = new AppearanceObject();
     }
 
