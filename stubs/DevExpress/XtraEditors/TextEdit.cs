@@ -34,6 +34,13 @@ namespace DevExpress.XtraEditors
                 : value == DevExpress.XtraEditors.Controls.BorderStyles.Simple ? System.Windows.Forms.BorderStyle.FixedSingle : System.Windows.Forms.BorderStyle.Fixed3D;
         }
 
+        /// <summary>The editor's Validating, then its Properties' (a handler of either may cancel).</summary>
+        protected override void OnValidating(System.ComponentModel.CancelEventArgs e)
+        {
+            base.OnValidating(e);
+            Properties.RaiseValidating(this, e);
+        }
+
         protected override void OnTextChanged(EventArgs e)
         {
             base.OnTextChanged(e);

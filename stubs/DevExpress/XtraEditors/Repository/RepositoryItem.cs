@@ -79,6 +79,11 @@ namespace DevExpress.XtraEditors.Repository
         {
         }
 
+        internal void RaiseValidating(object sender, CancelEventArgs e)
+        {
+            Validating?.Invoke(sender, e);
+        }
+
         internal void RaiseEditValueChanged(object sender)
         {
             EditValueChanged?.Invoke(sender, EventArgs.Empty);
