@@ -11,12 +11,7 @@ namespace DevExpress.Skins
     public enum SkinProductId
     {
         Common,
-        Editors,
-        Bars,
         Ribbon,
-        Grid,
-        Docking,
-        Form,
     }
 
     public class SkinManager
@@ -84,8 +79,6 @@ namespace DevExpress.Skins
     {
         public Color BackColor { get; set; }
 
-        public Color ForeColor { get; set; }
-
         public Color SolidImageCenterColor { get; set; }
     }
 
@@ -96,12 +89,6 @@ namespace DevExpress.Skins
 
     public class SkinPaddingEdges
     {
-        public int Left { get; set; }
-
-        public int Top { get; set; }
-
-        public int Right { get; set; }
-
         public int Bottom { get; set; }
     }
 

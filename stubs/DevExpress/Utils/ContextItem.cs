@@ -24,10 +24,6 @@ namespace DevExpress.Utils
         public ContextItemAlignmentOptions AlignmentOptions { get; } = new ContextItemAlignmentOptions();
 
         public AppearanceObject AppearanceNormal { get; } = new AppearanceObject();
-
-        public AppearanceObject AppearanceHover { get; } = new AppearanceObject();
-
-        public Image Glyph { get; set; }
     }
 
     public class SimpleContextButton : ContextItem

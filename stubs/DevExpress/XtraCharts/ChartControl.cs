@@ -193,10 +193,6 @@ namespace DevExpress.XtraCharts
     {
         None,
         Average,
-        Sum,
-        Minimum,
-        Maximum,
-        Count,
     }
 
     public class Series
@@ -286,8 +282,6 @@ namespace DevExpress.XtraCharts
     public class XYDiagram : Diagram
     {
         public Axis AxisX { get; } = new Axis();
-
-        public Axis AxisY { get; } = new Axis();
     }
 
     public class Axis

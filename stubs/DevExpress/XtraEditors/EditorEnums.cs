@@ -6,38 +6,27 @@ namespace DevExpress.XtraEditors
     {
         Default,
         TopLeft,
-        TopCenter,
-        TopRight,
         MiddleLeft,
         MiddleCenter,
         MiddleRight,
         BottomLeft,
-        BottomCenter,
-        BottomRight,
-        Manual,
     }
 
     public enum TileItemImageScaleMode
     {
         Default,
-        NoScale,
-        Stretch,
-        ZoomInside,
-        ZoomOutside,
         Squeeze,
     }
 
     public enum TileItemBorderVisibility
     {
         Auto,
-        Always,
         Never,
     }
 
     public enum LabelAutoSizeMode
     {
         Default,
-        None,
         Horizontal,
         Vertical,
     }
@@ -46,13 +35,6 @@ namespace DevExpress.XtraEditors
     {
         Default,
         TopLeft,
-        TopCenter,
-        TopRight,
-        MiddleLeft,
         MiddleCenter,
-        MiddleRight,
-        BottomLeft,
-        BottomCenter,
-        BottomRight,
     }
 }

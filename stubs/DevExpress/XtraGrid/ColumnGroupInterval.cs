@@ -6,11 +6,5 @@ namespace DevExpress.XtraGrid
     {
         Default,
         Value,
-        Date,
-        DateMonth,
-        DateYear,
-        DateRange,
-        Alphabetical,
-        DisplayText,
     }
 }

@@ -14,11 +14,7 @@ namespace DevExpress.XtraLayout
 
         public AppearanceObject ControlDisabled { get; } = new AppearanceObject();
 
-        public AppearanceObject ControlReadOnly { get; } = new AppearanceObject();
-
         public AppearanceObject DisabledLayoutItem { get; } = new AppearanceObject();
-
-        public AppearanceObject DisabledLayoutGroupCaption { get; } = new AppearanceObject();
     }
 
     public class OptionsView
@@ -26,10 +22,6 @@ namespace DevExpress.XtraLayout
         public bool UseDefaultDragAndDropRendering { get; set; } = true;
 
         public bool EnableIndentsInGroupsWithoutBorders { get; set; }
-
-        public bool AlwaysScrollActiveControlIntoView { get; set; } = true;
-
-        public bool DrawItemBorders { get; set; }
     }
 
     public class OptionsCustomizationForm

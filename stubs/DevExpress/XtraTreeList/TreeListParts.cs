@@ -22,8 +22,6 @@ namespace DevExpress.XtraTreeList
 
         public bool AutoWidth { get; set; } = true;
 
-        public bool ShowRoot { get; set; } = true;
-
         /// <summary>False: no expand buttons (the tree draws no plus/minus).</summary>
         public bool ShowButtons { get; set; } = true;
 
@@ -44,7 +42,6 @@ namespace DevExpress.XtraTreeList
     public enum ScrollVisibility
     {
         Auto,
-        Always,
         Never,
     }
 
@@ -54,8 +51,6 @@ namespace DevExpress.XtraTreeList
         Default,
         ShowAlways,
         ShowForFocusedRow,
-        ShowForFocusedCell,
-        ShowOnlyInEditor,
     }
 
     public class TreeListOptionsBehavior
@@ -70,7 +65,6 @@ namespace DevExpress.XtraTreeList
     public enum TreeListMultiSelectMode
     {
         RowSelect,
-        CellSelect,
     }
 
     public class TreeListOptionsSelection
@@ -110,8 +104,6 @@ namespace DevExpress.XtraTreeList
         Cell,
         Button,
         StateImage,
-        SelectImage,
-        Column,
     }
 
     public class TreeListHitInfo
@@ -121,8 +113,6 @@ namespace DevExpress.XtraTreeList
         public TreeListColumn Column { get; set; }
 
         public HitInfoType HitInfoType { get; set; }
-
-        public bool InRow => Node != null;
     }
 
     public class GetStateImageEventArgs : EventArgs
@@ -184,20 +174,15 @@ namespace DevExpress.XtraTreeList
 
     public class CustomColumnDataEventArgs : EventArgs
     {
-        public CustomColumnDataEventArgs(TreeListColumn column, int nodeId, object row)
+        public CustomColumnDataEventArgs(TreeListColumn column, object row)
         {
             Column = column;
-            NodeID = nodeId;
             Row = row;
         }
 
         public TreeListColumn Column { get; }
 
-        public int NodeID { get; }
-
         public object Row { get; }
-
-        public bool IsGetData => true;
 
         public object Value { get; set; }
     }

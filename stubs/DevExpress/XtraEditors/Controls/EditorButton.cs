@@ -58,8 +58,6 @@ namespace DevExpress.XtraEditors.Controls
 
         public AppearanceObject Appearance { get; } = new AppearanceObject();
 
-        public AppearanceObject AppearanceHovered { get; } = new AppearanceObject();
-
         public AppearanceObject AppearancePressed { get; } = new AppearanceObject();
 
         public EditorButtonImageOptions ImageOptions { get; } = new EditorButtonImageOptions();
@@ -73,8 +71,6 @@ namespace DevExpress.XtraEditors.Controls
     public class EditorButtonImageOptions
     {
         public System.Drawing.Image Image { get; set; }
-
-        public DevExpress.XtraEditors.ImageLocation Location { get; set; }
     }
 
     public class EditorButtonCollection : System.Collections.ObjectModel.Collection<EditorButton>

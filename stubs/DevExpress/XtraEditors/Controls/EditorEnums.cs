@@ -5,14 +5,12 @@ namespace DevExpress.XtraEditors.Controls
     public enum ButtonPredefines
     {
         Glyph,
-        Ellipsis,
         Combo,
         DropDown,
         Close,
         Delete,
         Search,
         Clear,
-        OK,
         Plus,
         Minus,
     }
@@ -28,27 +26,18 @@ namespace DevExpress.XtraEditors.Controls
     {
         Clip,
         Stretch,
-        Zoom,
         Squeeze,
-        StretchHorizontal,
-        StretchVertical,
     }
 
     public enum StyleIndeterminate
     {
         Unchecked,
-        Checked,
         Grayed,
-        Inactive,
     }
 
     public enum CheckBoxStyle
     {
         Default,
-        Standard,
-        RadioButton,
-        SvgCheckBox,
         SvgCheckBox1,
-        Custom,
     }
 }

@@ -29,19 +29,9 @@ namespace DevExpress.XtraEditors.Controls
             return item;
         }
 
-        public void AddRange(ImageComboBoxItem[] newItems)
-        {
-            foreach (var item in newItems)
-            {
-                items.Add(item);
-            }
-        }
-
         public bool Remove(ImageComboBoxItem item) => items.Remove(item);
 
         public void Clear() => items.Clear();
-
-        public ImageComboBoxItem GetItem(object value) => this.FirstOrDefault(i => Equals(i.Value, value));
 
         public IEnumerator<ImageComboBoxItem> GetEnumerator() => items.OfType<ImageComboBoxItem>().GetEnumerator();
 

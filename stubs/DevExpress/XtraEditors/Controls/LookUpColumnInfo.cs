@@ -32,18 +32,9 @@ namespace DevExpress.XtraEditors.Controls
         public string Caption { get; set; }
 
         public int Width { get; set; }
-
-        public bool Visible { get; set; } = true;
     }
 
     public class LookUpColumnInfoCollection : Collection<LookUpColumnInfo>
     {
-        public void AddRange(LookUpColumnInfo[] columns)
-        {
-            foreach (var column in columns)
-            {
-                Add(column);
-            }
-        }
     }
 }

@@ -15,12 +15,6 @@ namespace DevExpress.XtraEditors.Mask
     public enum MaskType
     {
         None,
-        DateTime,
-        DateTimeAdvancingCaret,
         Numeric,
-        RegEx,
-        Regular,
-        Simple,
-        Custom,
     }
 }

@@ -34,8 +34,6 @@ namespace DevExpress.XtraEditors.Repository
 
         public BorderStyles BorderStyle { get; set; }
 
-        public ContextMenuStrip ContextMenuStrip { get; set; }
-
         public ContextMenu ContextMenu { get; set; }
 
         public AppearanceObject Appearance { get; } = new AppearanceObject();
@@ -43,10 +41,6 @@ namespace DevExpress.XtraEditors.Repository
         public AppearanceObject AppearanceReadOnly { get; } = new AppearanceObject();
 
         public AppearanceObject AppearanceFocused { get; } = new AppearanceObject();
-
-        public AppearanceObject AppearanceDisabled { get; } = new AppearanceObject();
-
-        protected bool IsLoading => updateCount > 0;
 
         public void BeginUpdate()
         {
@@ -59,20 +53,6 @@ namespace DevExpress.XtraEditors.Repository
             {
                 OnPropertiesChanged();
             }
-        }
-
-        /// <summary>Takes over the settings of another item of the same kind.</summary>
-        public virtual void Assign(RepositoryItem item)
-        {
-            if (item == null)
-            {
-                return;
-            }
-
-            ReadOnly = item.ReadOnly;
-            AllowFocused = item.AllowFocused;
-            NullText = item.NullText;
-            BorderStyle = item.BorderStyle;
         }
 
         /// <summary>The text a cell using this item shows for the value.</summary>
@@ -99,16 +79,9 @@ namespace DevExpress.XtraEditors.Repository
         {
         }
 
-        internal bool RaiseValidating(CancelEventArgs e)
+        internal void RaiseValidating(object sender, CancelEventArgs e)
         {
-            Validating?.Invoke(this, e);
-            return !e.Cancel;
-        }
-
-        internal bool RaiseEditValueChanging(object sender, ChangingEventArgs e)
-        {
-            EditValueChanging?.Invoke(sender, e);
-            return !e.Cancel;
+            Validating?.Invoke(sender, e);
         }
 
         internal void RaiseEditValueChanged(object sender)

@@ -12,19 +12,11 @@ namespace DevExpress.XtraEditors.Repository
 
         public StyleIndeterminate NullStyle { get; set; }
 
-        public CheckBoxStyle CheckBoxStyle
-        {
-            get => CheckBoxOptions.Style;
-            set => CheckBoxOptions.Style = value;
-        }
-
         public CheckBoxOptions CheckBoxOptions { get; set; } = new CheckBoxOptions();
 
         public int RadioGroupIndex { get; set; } = -1;
 
         public object ValueChecked { get; set; } = true;
-
-        public object ValueUnchecked { get; set; } = false;
 
         public override string GetDisplayText(FormatInfo format, object editValue)
         {

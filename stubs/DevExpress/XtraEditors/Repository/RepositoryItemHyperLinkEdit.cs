@@ -4,8 +4,5 @@ namespace DevExpress.XtraEditors.Repository
 {
     public class RepositoryItemHyperLinkEdit : RepositoryItemButtonEdit
     {
-        public string Caption { get; set; }
-
-        public bool SingleClick { get; set; }
     }
 }

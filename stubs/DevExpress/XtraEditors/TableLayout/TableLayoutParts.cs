@@ -2,18 +2,9 @@
 // columns and spans of a tile's table layout.
 namespace DevExpress.XtraEditors.TableLayout
 {
-    public enum TableDefinitionLengthType
-    {
-        Star,
-        Pixel,
-        AutoSize,
-    }
-
     public class TableDefinitionLength
     {
         public double Value { get; set; }
-
-        public TableDefinitionLengthType Type { get; set; }
     }
 
     public class TableRowDefinition
@@ -33,8 +24,6 @@ namespace DevExpress.XtraEditors.TableLayout
         public int RowIndex { get; set; }
 
         public int ColumnIndex { get; set; }
-
-        public int RowSpan { get; set; } = 1;
 
         public int ColumnSpan { get; set; } = 1;
     }

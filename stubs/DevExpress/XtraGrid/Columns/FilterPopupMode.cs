@@ -6,9 +6,5 @@ namespace DevExpress.XtraGrid.Columns
     {
         Default,
         List,
-        CheckedList,
-        Date,
-        DateSmart,
-        Excel,
     }
 }

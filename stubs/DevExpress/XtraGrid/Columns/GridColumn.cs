@@ -112,8 +112,6 @@ namespace DevExpress.XtraGrid.Columns
 
         public UnboundColumnType UnboundType { get; set; }
 
-        public string UnboundExpression { get; set; }
-
         public FormatInfo DisplayFormat { get; } = new FormatInfo();
 
         public RepositoryItem ColumnEdit { get; set; }
@@ -127,8 +125,6 @@ namespace DevExpress.XtraGrid.Columns
         public OptionsColumnFilter OptionsFilter { get; } = new OptionsColumnFilter();
 
         public GridColumnImageOptions ImageOptions { get; } = new GridColumnImageOptions();
-
-        public object Tag { get; set; }
 
         public override string ToString() => Caption ?? FieldName;
 

@@ -184,8 +184,6 @@ namespace DevExpress.XtraReports.UI
 
     public abstract class XRControl
     {
-        public string Name { get; set; }
-
         public object Tag { get; set; }
 
         internal Band Parent { get; set; }
@@ -353,8 +351,6 @@ namespace DevExpress.XtraReports.UI
     {
         Horizontal,
         Vertical,
-        Slant,
-        BackSlant,
     }
 
     public class XRShape : XRControl
@@ -438,11 +434,6 @@ namespace DevExpress.XtraReports.UI
         public void ShowPreview()
         {
             PreviewForm.Show();
-        }
-
-        public void ShowPreviewDialog()
-        {
-            PreviewForm.ShowDialog();
         }
 
         public void Dispose()

@@ -55,23 +55,15 @@ namespace DevExpress.XtraGrid.Views.BandedGrid
     public class BandedGridColumn : GridColumn
     {
         public int RowCount { get; set; } = 1;
-
-        public int RowIndex { get; set; }
-
-        public int ColIndex { get; set; }
     }
 
     public class GridBand
     {
         public string Name { get; set; }
 
-        public string Caption { get; set; }
-
         public int VisibleIndex { get; set; }
 
         public int Width { get; set; }
-
-        public bool Visible { get; set; } = true;
 
         public Collection<BandedGridColumn> Columns { get; } = new Collection<BandedGridColumn>();
 
@@ -94,7 +86,5 @@ namespace DevExpress.XtraGrid.Views.BandedGrid
         public bool AllowSize { get; set; } = true;
 
         public bool FixedWidth { get; set; }
-
-        public bool AllowMove { get; set; } = true;
     }
 }

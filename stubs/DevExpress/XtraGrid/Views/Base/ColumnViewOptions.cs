@@ -10,8 +10,6 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public bool ReadOnly { get; set; }
 
-        public bool AllowIncrementalSearch { get; set; }
-
         public DefaultBoolean AllowAddRows { get; set; } = DefaultBoolean.Default;
 
         public DefaultBoolean AllowDeleteRows { get; set; } = DefaultBoolean.Default;
@@ -52,13 +50,7 @@ namespace DevExpress.XtraGrid.Views.Base
 
         public bool AllowMruItems { get; set; } = true;
 
-        public bool ShowCloseButton { get; set; } = true;
-
         public FindMode FindMode { get; set; }
-
-        public string FindNullPrompt { get; set; }
-
-        public int FindDelay { get; set; } = 1000;
     }
 
     public class ColumnViewOptionsFilter
@@ -77,7 +69,6 @@ namespace DevExpress.XtraGrid.Views.Base
     public enum FindMode
     {
         Default,
-        Always,
         FindClick,
     }
 }

@@ -6,9 +6,6 @@ namespace DevExpress.XtraGrid.Views.Base
     {
         Default,
         ShowAlways,
-        ShowForFocusedRecord,
-        ShowOnlyInEditor,
-        ShowForFocusedCard,
         ShowForFocusedRow,
     }
 }

@@ -7,7 +7,6 @@ namespace DevExpress.XtraGrid.Views.Grid
     public enum GridMultiSelectMode
     {
         RowSelect,
-        CellSelect,
         CheckBoxRowSelect,
     }
 
@@ -15,14 +14,11 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         Hidden,
         VisibleIfExpanded,
-        VisibleAlways,
     }
 
     [Flags]
     public enum ScrollStyleFlags
     {
         None = 0,
-        LiveVertScroll = 1,
-        LiveHorzScroll = 2,
     }
 }

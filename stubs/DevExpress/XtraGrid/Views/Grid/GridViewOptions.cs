@@ -20,12 +20,6 @@ namespace DevExpress.XtraGrid.Views.Grid
 
         public bool ColumnAutoWidth { get; set; } = true;
 
-        public bool EnableAppearanceEvenRow { get; set; }
-
-        public bool EnableAppearanceOddRow { get; set; }
-
-        public bool RowAutoHeight { get; set; }
-
         public bool ShowBands { get; set; } = true;
 
         public GroupFooterShowMode GroupFooterShowMode { get; set; } = GroupFooterShowMode.VisibleIfExpanded;
@@ -35,13 +29,7 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         public bool AllowGroup { get; set; } = true;
 
-        public bool AllowFilter { get; set; } = true;
-
-        public bool AllowSort { get; set; } = true;
-
         public bool AllowColumnMoving { get; set; } = true;
-
-        public bool AllowColumnResizing { get; set; } = true;
 
         public bool AllowQuickHideColumns { get; set; } = true;
 
@@ -52,10 +40,6 @@ namespace DevExpress.XtraGrid.Views.Grid
     {
         public bool EnableColumnMenu { get; set; } = true;
 
-        public bool EnableGroupPanelMenu { get; set; } = true;
-
         public bool ShowAutoFilterRowItem { get; set; } = true;
-
-        public bool ShowGroupSortSummaryItems { get; set; } = true;
     }
 }

@@ -148,26 +148,17 @@ namespace DevExpress.XtraGrid.Views.Layout
 
         public bool AllowHotTrackFields { get; set; } = true;
 
-        public bool ShowCardExpandButton { get; set; } = true;
-
-        public bool ShowCardLines { get; set; } = true;
-
-        public bool ShowFieldHints { get; set; } = true;
-
         public CardsAlignment CardsAlignment { get; set; }
 
         public ContentAlignment ContentAlignment { get; set; } = ContentAlignment.TopLeft;
 
         public FocusRectStyle FocusRectStyle { get; set; }
-
-        public bool ShowCardFieldBorders { get; set; }
     }
 
     public enum CardsAlignment
     {
         Center,
         Near,
-        Far,
     }
 
     public enum FocusRectStyle
@@ -187,19 +178,7 @@ namespace DevExpress.XtraGrid.Views.Layout
 
     public class LayoutViewAppearances
     {
-        public AppearanceObject Card { get; } = new AppearanceObject();
-
-        public AppearanceObject FocusedCardCaption { get; } = new AppearanceObject();
-
-        public AppearanceObject CardCaption { get; } = new AppearanceObject();
-
-        public AppearanceObject FieldValue { get; } = new AppearanceObject();
-
-        public AppearanceObject FieldCaption { get; } = new AppearanceObject();
-
         public AppearanceObject ViewBackground { get; } = new AppearanceObject();
-
-        public AppearanceObject SelectedCardCaption { get; } = new AppearanceObject();
 
         public AppearanceObject SeparatorLine { get; } = new AppearanceObject();
     }

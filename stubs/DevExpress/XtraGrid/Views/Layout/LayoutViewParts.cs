@@ -19,10 +19,8 @@ namespace DevExpress.XtraGrid.Views.Layout.ViewInfo
     public enum LayoutViewHitTest
     {
         None,
-        Card,
         CardCaption,
         FieldValue,
-        FieldCaption,
     }
 
     public class LayoutViewHitInfo
@@ -38,8 +36,6 @@ namespace DevExpress.XtraGrid.Views.Layout.ViewInfo
         public bool InCard => RowHandle >= 0;
 
         public bool InCardCaption => HitTest == LayoutViewHitTest.CardCaption;
-
-        public bool InField => HitTest == LayoutViewHitTest.FieldValue || HitTest == LayoutViewHitTest.FieldCaption;
 
         public bool InFieldValue => HitTest == LayoutViewHitTest.FieldValue;
 

@@ -14,7 +14,6 @@ namespace DevExpress.XtraGrid.Views.Tile
     public enum TileViewLayoutMode
     {
         Default,
-        List,
         Kanban,
     }
 
@@ -28,27 +27,17 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public int ColumnCount { get; set; }
 
-        public Orientation Orientation { get; set; }
-
         public Padding Padding { get; set; }
 
         public Padding ItemPadding { get; set; }
 
-        public int IndentBetweenItems { get; set; }
-
         public int IndentBetweenGroups { get; set; }
-
-        public DefaultBoolean HighlightFocusedTileOnGridLoad { get; set; }
-
-        public bool ShowGroupText { get; set; } = true;
 
         public Padding GroupTextPadding { get; set; }
 
         public DevExpress.XtraEditors.TileItemBorderVisibility ItemBorderVisibility { get; set; }
 
         public bool StretchItems { get; set; }
-
-        public bool VerticalContentAlignment { get; set; }
     }
 
     public class TileViewOptionsKanban
@@ -62,51 +51,32 @@ namespace DevExpress.XtraGrid.Views.Tile
         public List<KanbanGroup> Groups { get; } = new List<KanbanGroup>();
 
         public DefaultBoolean ShowGroupBackground { get; set; }
-
-        public Size GroupFooterButtonSize { get; set; }
     }
 
     public class TileViewOptionsDragDrop
     {
         public bool AllowDrag { get; set; }
-
-        public DefaultBoolean AllowDrop { get; set; }
     }
 
     public enum BackgroundColorMode
     {
         Default,
         UseItemBackColor,
-        UseGroupBackColor,
     }
 
     public class TileViewOptionsView
     {
         public BackgroundColorMode BackgroundColorMode { get; set; }
-
-        public bool ShowViewCaption { get; set; }
     }
 
     public class TileViewColumns
     {
         public GridColumn GroupColumn { get; set; }
-
-        public GridColumn CheckedColumn { get; set; }
-
-        public GridColumn BackgroundImageColumn { get; set; }
     }
 
     public class TileViewAppearances
     {
-        public AppearanceObject ItemNormal { get; } = new AppearanceObject();
-
         public AppearanceObject ItemFocused { get; } = new AppearanceObject();
-
-        public AppearanceObject ItemSelected { get; } = new AppearanceObject();
-
-        public AppearanceObject ItemHovered { get; } = new AppearanceObject();
-
-        public AppearanceObject GroupText { get; } = new AppearanceObject();
 
         public AppearanceObject Group { get; } = new AppearanceObject();
 
@@ -121,8 +91,6 @@ namespace DevExpress.XtraGrid.Views.Tile
         public string Caption { get; set; }
 
         public object GroupValue { get; set; }
-
-        public bool Visible { get; set; } = true;
 
         public KanbanGroupFooterButton FooterButton { get; } = new KanbanGroupFooterButton();
     }
@@ -161,8 +129,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
         public bool ImageVisible { get; set; } = true;
 
-        public bool Visible { get; set; } = true;
-
         public DevExpress.XtraEditors.TileItemContentAlignment TextAlignment { get; set; }
 
         public AnchorAlignment AnchorAlignment { get; set; }
@@ -175,12 +141,6 @@ namespace DevExpress.XtraGrid.Views.Tile
     public class TileItemElementAppearances
     {
         public AppearanceObject Normal { get; } = new AppearanceObject();
-
-        public AppearanceObject Hovered { get; } = new AppearanceObject();
-
-        public AppearanceObject Selected { get; } = new AppearanceObject();
-
-        public AppearanceObject Pressed { get; } = new AppearanceObject();
     }
 
     public class TileItemElementImageOptions
@@ -196,13 +156,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
     public class TileViewItemElementCollection : Collection<TileViewItemElement>
     {
-        public void AddRange(TileViewItemElement[] elements)
-        {
-            foreach (var element in elements)
-            {
-                Add(element);
-            }
-        }
     }
 
     public class TileViewItemClickEventArgs : EventArgs
@@ -219,8 +172,6 @@ namespace DevExpress.XtraGrid.Views.Tile
 
     public class TileViewItem
     {
-        public string Name { get; set; }
-
         public TileViewItemElementCollection Elements { get; } = new TileViewItemElementCollection();
     }
 

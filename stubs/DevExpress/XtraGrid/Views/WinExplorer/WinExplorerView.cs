@@ -54,7 +54,7 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
         {
             if (e.RowIndex >= 0)
             {
-                ItemDoubleClick?.Invoke(this, new WinExplorerViewItemDoubleClickEventArgs(e.RowIndex, new MouseEventArgs(e.Button, e.Clicks, e.X, e.Y, e.Delta)));
+                ItemDoubleClick?.Invoke(this, new WinExplorerViewItemDoubleClickEventArgs(e.RowIndex));
             }
         }
     }
@@ -89,45 +89,20 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
         Small,
         Tiles,
         List,
-        Content,
     }
 
     public class WinExplorerViewOptionsView
     {
         public WinExplorerViewStyle Style { get; set; }
-
-        public bool ShowViewCaption { get; set; }
-
-        public bool ShowCheckBoxes { get; set; }
-
-        public bool ShowExpandCollapseButtons { get; set; }
-
-        public bool ShowDescription { get; set; }
-
-        public bool DrawCheckedItemsAsSelected { get; set; }
     }
 
     public class WinExplorerViewOptionsImageLoad
     {
-        public bool AsyncLoad { get; set; }
-
-        public bool CacheThumbnails { get; set; } = true;
-
         public DevExpress.Utils.ImageContentAnimationType AnimationType { get; set; }
     }
 
     public class WinExplorerViewAppearances
     {
-        public AppearanceObject ItemNormal { get; } = new AppearanceObject();
-
-        public AppearanceObject ItemHovered { get; } = new AppearanceObject();
-
-        public AppearanceObject ItemPressed { get; } = new AppearanceObject();
-
-        public AppearanceObject GroupCaption { get; } = new AppearanceObject();
-
-        public AppearanceObject ViewCaption { get; } = new AppearanceObject();
-
         public AppearanceObject EmptySpace { get; } = new AppearanceObject();
     }
 
@@ -140,15 +115,12 @@ namespace DevExpress.XtraGrid.Views.WinExplorer
 
     public class WinExplorerViewItemDoubleClickEventArgs : EventArgs
     {
-        public WinExplorerViewItemDoubleClickEventArgs(int rowHandle, MouseEventArgs mouseInfo)
+        public WinExplorerViewItemDoubleClickEventArgs(int rowHandle)
         {
             RowHandle = rowHandle;
-            MouseInfo = mouseInfo;
         }
 
         public int RowHandle { get; }
-
-        public MouseEventArgs MouseInfo { get; }
     }
 
     public delegate void WinExplorerViewItemDoubleClickEventHandler(object sender, WinExplorerViewItemDoubleClickEventArgs e);

@@ -8,9 +8,6 @@ namespace DevExpress.XtraGrid.Views.Grid.ViewInfo
         Column,
         ColumnFilterButton,
         RowCell,
-        Row,
-        RowIndicator,
         EmptyRow,
-        GroupPanel,
     }
 }
