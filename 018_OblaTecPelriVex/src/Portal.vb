@@ -443,9 +443,9 @@ Friend Class Portal
                             p.WaitForExit()
                             If msg Is Nothing Then msg = ""
                             msg = msg.Trim
-                            ' Only negative exit codes are reported as errors. Zero and
-                            ' positive codes are logged as success.
-                            If p.ExitCode < 0 Then
+                            ' The replacer exits 0 or -1; any code but 0 is an error (on
+                            ' Linux the exit code is one byte, so -1 arrives as 255).
+                            If p.ExitCode <> 0 Then
                                 BW2Global.Application.logError("BW2WebFileReplacer.exe exited with error code " & p.ExitCode & vbNewLine & msg)
                             Else
                                 BW2Global.Application.log("BW2WebFileReplacer.exe successfully replaced all files.")
