@@ -60,7 +60,7 @@ namespace Nortavex.Business.Tests
             swift.CreditorCountry = "US";
             swift.CreditorBankAccountNumber = "123456789";
             swift.CreditorBic = "CHASUS33";
-            swift.PaymentChargingRule = PaymentChargingRuleType.OUR;
+            swift.PaymentChargingRule = PaymentChargingRuleType.BEN;
 
             var generator = new PaymentIso20022Generator();
             generator.SetBatchBooking(true);
@@ -73,7 +73,8 @@ namespace Nortavex.Business.Tests
             Assert.Equal("CWD", Text(instruction, "DbtrAcct", "Tp", "Prtry"));
             var transactions = instruction.Elements(Pain + "CdtTrfTxInf").ToList();
             // SEPA with the bank's BIC, the QR-IBAN slip with its QR reference and no agent, the
-            // foreign IBAN by SWIFT with the debtor bearing the charges (OUR).
+            // foreign IBAN by SWIFT with the debtor bearing the charges (BEN, the data provider's
+            // code for the rule paid by debtor).
             Assert.Equal("SEPA", Text(transactions[0], "PmtTpInf", "SvcLvl", "Cd"));
             Assert.Equal("COBADEFFXXX", Text(transactions[0], "CdtrAgt", "FinInstnId", "BICFI"));
             Assert.Equal("QRR", Text(transactions[1], "RmtInf", "Strd", "CdtrRefInf", "Tp", "CdOrPrtry", "Prtry"));

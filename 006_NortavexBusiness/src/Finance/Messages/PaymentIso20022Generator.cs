@@ -120,18 +120,19 @@ namespace Nortavex.Business.Finance.Messages
         }
 
         /// <summary>
-        /// By the ISO charge bearer codes: OUR the debtor, BEN the creditor, SHA shared. SLEV (the
-        /// data provider's value for "no rule set") is no rule: 023 then sets SLEV for SEPA and
-        /// refuses a SWIFT or foreign-currency payment without one.
+        /// As the data provider gives them: OUR for the document's rule "paid by creditor", BEN for
+        /// "paid by debtor", SHA shared. SLEV (the data provider's value for "no rule set") is no
+        /// rule: 023 then sets SLEV for SEPA and refuses a SWIFT or foreign-currency payment
+        /// without one.
         /// </summary>
         private static Iso.PaymentChargingRule GetChargingRule(PaymentChargingRuleType rule)
         {
             switch (rule)
             {
                 case PaymentChargingRuleType.OUR:
-                    return Iso.PaymentChargingRule.PaidByDebtor;
-                case PaymentChargingRuleType.BEN:
                     return Iso.PaymentChargingRule.PaidByCreditor;
+                case PaymentChargingRuleType.BEN:
+                    return Iso.PaymentChargingRule.PaidByDebtor;
                 case PaymentChargingRuleType.SHA:
                     return Iso.PaymentChargingRule.BreakDownOfCosts;
                 default:
