@@ -528,9 +528,9 @@ AND {20}",
 
             // These three statuses are the open ones, the same set that
             // GetUnconfirmedPaymentOrderLineIds treats as unconfirmed.
-            var statuses = items.Where(i => i.Status == PaymentOrderItemStatus.Processing
+            var statuses = items.Where(i => i.Status == PaymentOrderItemStatus.Failed
                 || i.Status == PaymentOrderItemStatus.Processing
-                || i.Status == PaymentOrderItemStatus.Processing).ToList();
+                || i.Status == PaymentOrderItemStatus.Successful).ToList();
 
             // More than one open item for the same document is an error, not a choice, because the
             // caller could not tell which payment the bank booked.
@@ -619,9 +619,9 @@ AND {20}",
         {
             var statuses = new List<PaymentOrderItemStatus>()
             {
+                PaymentOrderItemStatus.Failed,
                 PaymentOrderItemStatus.Processing,
-                PaymentOrderItemStatus.Processing,
-                PaymentOrderItemStatus.Processing
+                PaymentOrderItemStatus.Successful
             };
             return GetPaymentOrderLineIdsWithStatus(paymentOrderId, statuses);
         }
