@@ -29,7 +29,6 @@ Public Class AttributeBase
             Dim DataTypeList As New ListItems(True)
             DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tString, "AttributeType_1")
             DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, "AttributeType_2")
-            DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, "AttributeType_3")
             DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal, "AttributeType_4")
             DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.tID, "AttributeType_5")
             DataTypeList.Add(BusinessProperty.BusinessPropertyDataTypeEnum.Characteristic, "AttributeType_6")
