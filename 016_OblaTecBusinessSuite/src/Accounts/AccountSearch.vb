@@ -68,7 +68,7 @@ Public Class AccountSearch
       Next
     End If
 
-    Dim providerProperty As BusinessProperty = Properties.Add("Account_SearchProvider", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+    Dim providerProperty As BusinessProperty = Properties.Add("Account_SearchProvider", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
     If m_SearchProviders.Count > 0 Then
       Dim items As New OblaTec.BW2Browser.Tools.ListItems(True)
       For i As Integer = 0 To m_SearchProviders.Count - 1

@@ -787,7 +787,7 @@ Namespace Reports.ActiveReport.Designer
 
         '----------------------------------------Font
         Protected Sub AddFontProperties()
-            Properties.Add("FontName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
+            Properties.Add("FontName", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
             ' The font lists come from the Designer type, so they are available before m_Designer
             ' is set.
             Dim ListItems As OblaTec.BW2Browser.Tools.ListItems = Designer.GetFontNameList(False)

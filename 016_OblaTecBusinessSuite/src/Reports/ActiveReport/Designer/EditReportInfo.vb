@@ -34,7 +34,7 @@ Namespace Reports.ActiveReport.Designer
             Properties.Add("CanShrink", BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean, True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("DefaultStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
             Properties.Add("CurrentStyle", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
-            Properties.Add("SummaryGroup", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, PropertyInfo.ContentType.ctNormal, 0)
+            Properties.Add("SummaryGroup", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True, PropertyInfo.ContentType.ctNormal, 0)
 
             ' Keys 0, 1 and 2 are the integer values of SummaryRunning; SetControl reads it with
             ' CInt and OnPropertyChanged writes it back as an Integer.
