@@ -300,7 +300,7 @@ AND ContactRecipientRole_DeliveryDocumentType_Dimension_ID IN ({String.Join(",",
                     ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tInteger OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tInteger OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal Then
                         If UpdatePersonnelPropertySQL <> "" Then UpdatePersonnelPropertySQL &= ","
                         UpdatePersonnelPropertySQL &= personnelpropname & "=" & CInt(bp.Value)
-                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tInteger Then
+                    ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tID Then
                         If UpdatePersonnelPropertySQL <> "" Then UpdatePersonnelPropertySQL &= ","
                         UpdatePersonnelPropertySQL &= personnelpropname & "=" & CLng(bp.Value)
                     ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tString OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tString Then

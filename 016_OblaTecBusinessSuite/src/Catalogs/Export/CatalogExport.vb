@@ -67,7 +67,7 @@ Namespace Catalogs.Export
                 OnBeforePrintLanguage(PrintInfo)
 
                 Select Case Range
-                    Case DialogBase.Range.OnlyCurrent, DialogBase.Range.OnlyCurrent
+                    Case DialogBase.Range.OnlyCurrent, DialogBase.Range.FromCurrent
                         Dim RowIndex As Integer = GetCatalogStructureRowIndex(m_Engine.BusinessItem.ID)
                         Dim PageNo As String = CatalogStructure.GetValue(RowIndex, "CatalogStructure_Page")
                         Dim FileNoPath As String = OblaTec.BusinessSuite.Common.HierarchicalFunctions.GetParentPath(m_Engine.BusinessItem.Portal, CatalogStructure.GetValue(RowIndex, "CatalogStructure_ParentPath"), " ", 2) & " " & PageNo

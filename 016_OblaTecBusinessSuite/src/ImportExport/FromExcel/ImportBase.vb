@@ -171,7 +171,7 @@ Namespace ImportExport.FromExcel
                                 End If
                             End If
 
-                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
+                        Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID
                             If Value <> "" Then
                                 If Prop.BrowseGUID = "" Then
                                     ToBItem.Properties.Item(Prop.Name).ManagedValue = Value

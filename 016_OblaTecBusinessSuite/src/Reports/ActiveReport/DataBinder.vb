@@ -877,7 +877,7 @@ Namespace Reports.ActiveReport
                             Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID
                                 result(BO.PropertyInfos.Item(p).Name) = 0&
                             Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tNone,
-                                    BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal,
+                                    BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,
                                     BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal
                                 result(BO.PropertyInfos.Item(p).Name) = 0I
                             Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate

@@ -239,7 +239,7 @@ Namespace Interfaces.BELLERO.FromFile
                 Select Case bi.Properties(s).DataType
                     ' The table is chosen by a name fragment, ignoring case. The first matching
                     ' branch wins, so branch order matters for names containing two fragments.
-                    Case OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
+                    Case OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID
                         Dim Code As String = Trim(vals(idx))
                         Dim ItemID As Long = 0
                         If InStr(s, "_Country_", CompareMethod.Text) > 0 Then

@@ -335,9 +335,9 @@ Namespace Reports.ActiveReport.Designer
                     Case Global.OblaTec.BW2Global.DataTypeEnum.tInteger,
                         Global.OblaTec.BW2Global.DataTypeEnum.tLong,
                         Global.OblaTec.BW2Global.DataTypeEnum.tDecimal,
-                        Global.OblaTec.BW2Global.DataTypeEnum.tDecimal,
+                        Global.OblaTec.BW2Global.DataTypeEnum.tShort,
                         Global.OblaTec.BW2Global.DataTypeEnum.tDouble,
-                        Global.OblaTec.BW2Global.DataTypeEnum.tDouble
+                        Global.OblaTec.BW2Global.DataTypeEnum.tByte
 
                         ' For example, 1234.5 gives "1,234.5" with the first pattern and
                         ' "1,234.50" with the second. The first drops trailing zeros, and the
