@@ -113,7 +113,7 @@ Namespace JobEngine
             Dim dbOtherSizeKB As Double = dbSizeKb - totalDocumentSize - totalActivitiesSize - fullTextIndexSizeKB
 
             UpdateItemDbInfo(dbs, dbSizeKb, UserDBQuotaTypes.Total)
-            UpdateItemDbInfo(dbs, totalActivitiesSize, UserDBQuotaTypes.Activities)
+            UpdateItemDbInfo(dbs, totalActivitiesSize, UserDBQuotaTypes.ActivitiesWithAttachments)
             UpdateItemDbInfo(dbs, totalDocumentSize, UserDBQuotaTypes.Documents)
 
             UpdateItemDbInfo(dbs, CDbl(totalUsage.DocumentSizeKb), UserDBQuotaTypes.CrmDocuments)
@@ -187,7 +187,7 @@ Namespace JobEngine
 
                 '' persId = 0 for the items not assigned to users (for example email drafts).
                 If persId <> 0 Then
-                    UpdateItemDbInfo(dbs, CDbl(usage.ActivitiesSizeKb + usage.ActivityAttachmentSizeKb), UserDBQuotaTypes.Activities, persId)
+                    UpdateItemDbInfo(dbs, CDbl(usage.ActivitiesSizeKb + usage.ActivityAttachmentSizeKb), UserDBQuotaTypes.ActivitiesWithAttachments, persId)
                     UpdateItemDbInfo(dbs, CDbl(usage.EmailSizeKb), UserDBQuotaTypes.Emails, persId)
                     UpdateItemDbInfo(dbs, CDbl(usage.EmailAttachmentSizeKb), UserDBQuotaTypes.EmailAttachments, persId)
                     UpdateItemDbInfo(dbs, CDbl(usage.ActivitiesSizeKb - usage.EmailSizeKb), UserDBQuotaTypes.Activities, persId)
