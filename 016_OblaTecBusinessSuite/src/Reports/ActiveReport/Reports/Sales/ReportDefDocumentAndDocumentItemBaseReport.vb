@@ -249,27 +249,30 @@ Namespace Reports.ActiveReport.Reports.Sales
                             lRuntimeTaxesAmounts &= vbNewLine
                         End If
                         Dim lTaxCaptionString As String = lTaxCaption & " "
-                        lRuntimeTaxesCodes = CType(lCaptionTable.GetValue(lRowIndex, "Taxcode_Code"), String)
+                        lRuntimeTaxesCodes &= CType(lCaptionTable.GetValue(lRowIndex, "Taxcode_Code"), String)
                         ' For example, 7.7 formats as "7.7" and 8 as "8.0".
-                        lRuntimeTaxesPercents = Format(lTaxPercent, "0.0")
+                        Dim lTaxPercentText As String = Format(lTaxPercent, "0.0")
                         ' Gross base is Amount plus AmountTax: 100.00 and 7.70 give "107.70", and
                         ' 1234.5 gives "1,234.50".
-                        lRuntimeAmountTotalsIncl = Format(CType(lCaptionTable.GetValue(lRowIndex, "Amount"), Decimal) + CType(lCaptionTable.GetValue(lRowIndex, "AmountTax"), Decimal), "#,##0.00")
-                        lRuntimeAmountTotalsExcl = Format(CType(lCaptionTable.GetValue(lRowIndex, "Amount"), Decimal), "#,##0.00")
+                        Dim lAmountTotalIncl As String = Format(CType(lCaptionTable.GetValue(lRowIndex, "Amount"), Decimal) + CType(lCaptionTable.GetValue(lRowIndex, "AmountTax"), Decimal), "#,##0.00")
+                        Dim lAmountTotalExcl As String = Format(CType(lCaptionTable.GetValue(lRowIndex, "Amount"), Decimal), "#,##0.00")
                         lTaxesAmounts = Format(CType(lCaptionTable.GetValue(lRowIndex, "AmountTax"), Decimal), "#,##0.00")
                         Dim lTaxItemText As String = CType(lCaptionTable.GetValue(lRowIndex, "TaxCaption"), String)
                         Dim lTaxIsInlusive As Boolean = CType(lCaptionTable.GetValue(lRowIndex, "TaxIsInclusive"), Boolean)
 
-                        lTaxCaptionString &= lRuntimeTaxesPercents & " % "
+                        lRuntimeTaxesPercents &= lTaxPercentText
+                        lRuntimeAmountTotalsIncl &= lAmountTotalIncl
+                        lRuntimeAmountTotalsExcl &= lAmountTotalExcl
+                        lTaxCaptionString &= lTaxPercentText & " % "
                         ' Inclusive tax shows the gross base in the caption and puts the tax
                         ' amount in parentheses. Exclusive tax shows the net base and the plain
                         ' amount.
                         If lTaxIsInlusive Then
-                            lRuntimeTaxesCaptions &= lTaxCaptionString & lInclusiveCaption & " (" & lRuntimeAmountTotalsIncl & ")"
+                            lRuntimeTaxesCaptions &= lTaxCaptionString & lInclusiveCaption & " (" & lAmountTotalIncl & ")"
                             lTaxesAmounts = "(" & lTaxesAmounts & ")"
                             lRuntimeTaxesAmounts &= lTaxesAmounts
                         Else
-                            lRuntimeTaxesCaptions &= lTaxCaptionString & lExclusiveCaption & " (" & lRuntimeAmountTotalsExcl & ")"
+                            lRuntimeTaxesCaptions &= lTaxCaptionString & lExclusiveCaption & " (" & lAmountTotalExcl & ")"
                             lRuntimeTaxesAmounts &= lTaxesAmounts
                         End If
 
