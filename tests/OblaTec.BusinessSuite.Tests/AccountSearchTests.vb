@@ -2,14 +2,13 @@ Imports System.Net
 Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Threading
-Imports Nortavex.Accounts.Search
 Imports OblaTec.BusinessSuite.Accounts
 Imports OblaTec.BW2Browser.Tools
 
 ''' <summary>
-''' The account search dialog sends what the user typed to the search.ch directory (its stand-in
-''' on 127.0.0.1) and lists the entries found: AccountSearch with its search provider, as its
-''' Search button runs it.
+''' The account search dialog, created with the search.ch provider whose key the portal's registry
+''' holds, sends what the user typed to the search.ch directory (its stand-in on 127.0.0.1) and lists
+''' the entries found: AccountSearch's OnCreate, then its search as its Search button runs it.
 ''' </summary>
 Public Class AccountSearchTests
 
@@ -23,16 +22,19 @@ Public Class AccountSearchTests
             server.Start()
             Environment.SetEnvironmentVariable("SEARCHCH_API_URL", $"http://127.0.0.1:{port}/api/?")
             LoggedInPortal.Begin()
-            Dim dialog = LoggedInPortal.OpenedItem(GetType(AccountSearch), 1, 0,
-                "Account_LastName", "Muster", "Account_FirstName", "Hans", "Account_PostalCode", "8001", "Account_City", "Zürich",
-                "Account_Street", "Bahnhofstrasse", "Account_HouseNumber", "12", "Account_Phone", "")
+            LoggedInPortal.Registry("7506ad77-bdd9-489d-90ab-3dca368b6667", "test-key")
+            Dim dialog = LoggedInPortal.OpenedItem(GetType(AccountSearch), 1, 0)
             Dim flags = BindingFlags.NonPublic Or BindingFlags.Instance
-            GetType(AccountSearch).GetField("m_SearchProviders", flags).SetValue(dialog,
-                New Dictionary(Of String, AccountsSearchProvider) From {{"search_ch", New SearchChProvider("test-key")}})
             Dim previous = SynchronizationContext.Current
             SynchronizationContext.SetSynchronizationContext(New SynchronizationContext())
             Try
-                GetType(AccountSearch).GetMethod("SetSearchSystem", flags).Invoke(dialog, {"search_ch"})
+                GetType(AccountSearch).GetMethod("OnCreate", flags, Nothing, Type.EmptyTypes, Nothing).Invoke(dialog, Nothing)
+                Assert.Equal("search_ch", dialog.Properties("Account_SearchProvider").Value)
+                Dim typed As String() = {"Account_LastName", "Muster", "Account_FirstName", "Hans", "Account_PostalCode", "8001",
+                    "Account_City", "Zürich", "Account_Street", "Bahnhofstrasse", "Account_HouseNumber", "12"}
+                For i As Integer = 0 To typed.Length - 1 Step 2
+                    dialog.Properties(typed(i)).Value = typed(i + 1)
+                Next
                 GetType(AccountSearch).GetMethod("SearchInternal", flags).Invoke(dialog, Nothing)
             Finally
                 SynchronizationContext.SetSynchronizationContext(previous)

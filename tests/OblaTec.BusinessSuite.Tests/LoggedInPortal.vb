@@ -46,6 +46,8 @@ Friend Module LoggedInPortal
             Nortavex.ContainerFactory.RegisterInstance(Of Portal)(Function(x) p)
             ' As the client's start registers it (part 011's Startup).
             Nortavex.ContainerFactory.Register(Of Nortavex.BW2Client.Extensions.Services.BusinessItemTextService, IBusinessItemTextService)()
+            ' As 017's Startup registers it (an item's menus take their captions from it).
+            Nortavex.ContainerFactory.RegisterInstance(Of Nortavex.ITranslationService)(Function(x) New TranslationService(p))
             m_Portal = p
         End If
         Return m_Portal
@@ -133,6 +135,8 @@ Friend Module LoggedInPortal
         Dim props As BusinessProperties = CType(GetType(BusinessProperties).GetConstructors(Flags).Single(Function(c) c.GetParameters().Length = 2).Invoke({m_Portal, bi}), BusinessProperties)
         ' Through its WithEvents property, so the item handles its properties' changes.
         GetType(BusinessItem).GetProperty("m_Properties", Flags).SetValue(bi, props)
+        ' The item's menus, as its creation makes them before OnCreate.
+        SetField(bi, "m_Menus", New Tools.Menus(bi, True))
         For i As Integer = 0 To values.Length - 1 Step 2
             Dim v As Object = values(i + 1)
             Dim dt = If(TypeOf v Is Decimal, BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal,

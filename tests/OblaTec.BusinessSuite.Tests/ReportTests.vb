@@ -89,14 +89,14 @@ Public Class ReportTests
             "V81", 8.1D, 150D, 150D, 150D, 12.15D, 12.15D, "VAT", 0,
             "V26", 2.6D, 200D, 205.2D, 200D, 5.2D, 5.2D, "VAT", 1)
         Dim layout As String = "<Report Name=""Invoice"" PrintWidth=""6""><Section Type=""ReportHeader"" Name=""ReportHeader"" Height=""0.3"">" &
-            TextBox("t1", 0, "Master.RuntimeTaxesCaptions") & TextBox("t2", 2, "Master.RuntimeTaxesAmounts") & TextBox("t3", 4, "Master.RuntimeAmountTotalDisplay") &
+            TextBox("t1", 0, "Master.RuntimeTaxesCaptions") & TextBox("t2", 2, "Master.RuntimeTaxesAmounts") & TextBox("t3", 4, "Master.RuntimeAmountTotalDisplay") & TextBox("t6", 5, "Master.RuntimeTaxesPercents") &
             "</Section><Section Type=""Detail"" Name=""Detail"" Height=""0.3"">" & TextBox("t4", 0, "Detail.BW2WBSCode") & TextBox("t5", 2, "Detail.SalesDocumentItem_AmountSum") & "</Section></Report>"
         Using engine = Report(GetType(OblaTec.BusinessSuite.Sales.Documents.Invoice), GetType(ActiveReport.Reports.Sales.DataDocumentAndDocumentItemBaseReport),
                               "SELECT * FROM terpSalesDocuments WHERE SalesDocument_ID = 1", "SELECT * FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID = 1", layout)
             engine.RunReport()
-            ' Header: the VAT lines (the inclusive rate's amount in brackets) and the total over every
-            ' rate; lines: outline code and subtotal (the group's 90 + 60).
-            Assert.Equal({"R_SalesDocument_AmountTax 8.1 % R_exclusive (150.00)", "R_SalesDocument_AmountTax 2.6 % R_inclusive (205.20)", "12.15", "(5.20)", "355.20",
+            ' Header: the VAT lines (the inclusive rate's amount in brackets), the total over every
+            ' rate and each rate's percent; lines: outline code and subtotal (the group's 90 + 60).
+            Assert.Equal({"R_SalesDocument_AmountTax 8.1 % R_exclusive (150.00)", "R_SalesDocument_AmountTax 2.6 % R_inclusive (205.20)", "12.15", "(5.20)", "355.20", "8.1", "2.6",
                           "1", "150", "1.1", "0", "1.2", "0", "2", "0"},
                          engine.ActiveReportReportBinder.Document.InnerDocument.Pages(0).Text.Split({vbCrLf, vbLf}, StringSplitOptions.None))
             Assert.True(CType(engine.ActiveReportDataBinder, ActiveReport.Reports.Sales.DataDocumentAndDocumentItemBaseReport).HasDiscount)
