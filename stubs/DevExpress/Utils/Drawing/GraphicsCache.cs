@@ -42,10 +42,10 @@ namespace DevExpress.Utils.Drawing
             Graphics.DrawLine(pen, from, to);
         }
 
-        /// <summary>The size the text takes in the font, wrapped at maxWidth.</summary>
+        /// <summary>The size the text takes in the font (an appearance without one: the default font), wrapped at maxWidth.</summary>
         public SizeF CalcTextSize(string text, Font font, StringFormat format, int maxWidth)
         {
-            return Graphics.MeasureString(text, font, maxWidth, format);
+            return Graphics.MeasureString(text, font ?? AppearanceObject.DefaultFont, maxWidth, format);
         }
 
         public void DrawImage(Image image, Point location)
