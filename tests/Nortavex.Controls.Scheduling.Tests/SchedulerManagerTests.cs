@@ -46,5 +46,20 @@ namespace Nortavex.Controls.Scheduling.Tests
                 }
             }
         }
+
+        [Fact]
+        public void Moving_the_scheduler_to_another_month_loads_that_month()
+        {
+            using (var form = new Form())
+            {
+                var manager = Manager(form);
+                LoadAppointmentsEventAgrs loaded = null;
+                manager.LoadAppointments += (s, e) => loaded = e;
+
+                manager.SelectedDate = DateTime.Today.AddMonths(3);
+
+                Assert.InRange(DateTime.Today.AddMonths(3), loaded.StartDate, loaded.EndDate);
+            }
+        }
     }
 }

@@ -1,7 +1,7 @@
 // Stand-in for DevExpress.XtraScheduler.DateNavigator (no registry serves DevExpress): a WinForms
 // MonthCalendar bound to a scheduler. Choosing days hands them to its controller, which shows
 // them in the scheduler (start and view: one day, a work week or week, or the month); the days
-// the scheduler shows are drawn bold.
+// the scheduler shows are drawn bold, and the calendar moves to them when its months don't show them.
 using System;
 using System.ComponentModel;
 using System.Linq;
@@ -130,6 +130,13 @@ namespace DevExpress.XtraScheduler
         {
             var visible = schedulerControl.ActiveView.GetVisibleIntervals();
             BoldedDates = visible.Select(i => i.Start.Date).Distinct().ToArray();
+
+            // Days the calendar's months don't show: it moves to the middle of them.
+            var shown = GetDisplayRange(false);
+            if (visible.Count > 0 && (visible.Start < shown.Start.Date || visible.End > shown.End.Date.AddDays(1)))
+            {
+                SetDate(visible.Start.AddTicks((visible.End - visible.Start).Ticks / 2).Date);
+            }
         }
     }
 
