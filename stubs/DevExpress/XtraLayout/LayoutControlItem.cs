@@ -6,7 +6,7 @@ using System.Windows.Forms;
 
 namespace DevExpress.XtraLayout
 {
-    public class LayoutControlItem : BaseLayoutItem
+    public class LayoutControlItem : BaseLayoutItem, System.ComponentModel.ISupportInitialize
     {
         private const int Gap = 4;
         private const int MinStretchHeight = 40;
@@ -74,6 +74,15 @@ namespace DevExpress.XtraLayout
         public DevExpress.Utils.HorzAlignment ContentHorzAlignment { get; set; }
 
         public bool FillControlToClientArea { get; set; } = true;
+
+        public void BeginInit()
+        {
+        }
+
+        public void EndInit()
+        {
+            Parent?.Relayout();
+        }
 
         internal override Control Host => panel;
 
