@@ -235,9 +235,10 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             BusinessItem.Properties["Document_Web_Active"].Value = document.IsWebActive;
             BusinessItem.Properties["Document_IsAttachment"].Value = document.IsAttachment;
 
-            // Copied into local items so they can be edited and sent back whole. An unknown
+            // Copied into local items so they can be edited and sent back whole; a reply without
+            // security items (sent only with Include.SecurityProfile) gives none. An unknown
             // TypeDimensionId makes GetSecurityItemType throw during the load.
-            securityItems = document.SecurityItems
+            securityItems = (document.SecurityItems ?? Enumerable.Empty<SecurityItem>())
                 .Select(item =>
                     new DocumentSecurityItem
                         {

@@ -131,7 +131,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
             {
                 string localPath = fileObject.GetLocalCheckoutFileName();
 
-                FileTools.AssertPathExists(localPath);
+                FileTools.AssertPathExists(localPath, true);
 
                 await GetFile(localPath, cancellationToken);
 
@@ -182,7 +182,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
             private async Task<string> GetFileFromCopy(System.Threading.CancellationToken cancellationToken)
             {
                 string localCopyFilePath = fileObject.GetLocalCopyFullPath();
-                FileTools.AssertPathExists(localCopyFilePath);
+                FileTools.AssertPathExists(localCopyFilePath, true);
 
                 // A missing or outdated copy is deleted and fetched again. A current one only gets
                 // its mail-merge data refreshed.
@@ -267,7 +267,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
                         string localCopy = fileObject.GetLocalCopyFullPath();
 
                         fileObject.DeleteFile(localCopy);
-                        FileTools.AssertPathExists(localCopy);
+                        FileTools.AssertPathExists(localCopy, true);
                         File.Copy(localPath, localCopy);
                         if (File.Exists(localPath))
                         {
