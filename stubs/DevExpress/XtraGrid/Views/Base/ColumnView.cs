@@ -18,6 +18,7 @@ using DevExpress.Data;
 using DevExpress.Data.Filtering;
 using DevExpress.Data.Filtering.Helpers;
 using DevExpress.XtraGrid.Columns;
+using DevExpress.XtraGrid.Views.Layout;
 
 namespace DevExpress.XtraGrid.Views.Base
 {
@@ -407,7 +408,7 @@ namespace DevExpress.XtraGrid.Views.Base
         internal object GetDisplayCellValue(int rowHandle, int gridColumnIndex)
         {
             var column = GridControl.Columns[gridColumnIndex].Tag as GridColumn;
-            return column == null ? null : GetRowCellDisplayText(rowHandle, column);
+            return column == null ? (this as LayoutView)?.GetCardCaption(rowHandle) : GetRowCellDisplayText(rowHandle, column);
         }
 
         internal virtual void OnCellPainting(DataGridViewCellPaintingEventArgs e)
@@ -693,6 +694,10 @@ namespace DevExpress.XtraGrid.Views.Base
                     gridColumn.HeaderCell.SortGlyphDirection = column.SortOrder == ColumnSortOrder.Ascending ? SortOrder.Ascending
                         : column.SortOrder == ColumnSortOrder.Descending ? SortOrder.Descending : SortOrder.None;
                 }
+
+                // Cards whose fields are all hidden still show, with their captions in one column.
+                if (visible.Count == 0 && grid.ColumnCount == 0 && this is LayoutView)
+                    grid.Columns.Add(new DataGridViewTextBoxColumn { AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill, SortMode = DataGridViewColumnSortMode.NotSortable });
 
                 grid.MultiSelect = OptionsSelection.MultiSelect;
                 grid.Rows.Clear();

@@ -3,6 +3,7 @@
 // on a card raises CardClick and, on a field, FieldValueClick.
 using System;
 using System.Drawing;
+using System.Linq;
 using System.Windows.Forms;
 using DevExpress.Utils;
 using DevExpress.XtraGrid.Columns;
@@ -60,7 +61,7 @@ namespace DevExpress.XtraGrid.Views.Layout
 
         internal override void OnRowPrePaint(DataGridViewRowPrePaintEventArgs e)
         {
-            GridControl.RowHeadersVisible = OptionsView.ShowCardCaption;
+            GridControl.RowHeadersVisible = OptionsView.ShowCardCaption && VisibleColumns.Count > 0;
             if (CustomDrawCardBackground == null)
             {
                 return;
@@ -77,7 +78,7 @@ namespace DevExpress.XtraGrid.Views.Layout
         /// <summary>Paints the card caption (CardCaptionFormat, {0}: the card's number) and its image in the row header.</summary>
         internal override void OnRowPostPaint(DataGridViewRowPostPaintEventArgs e)
         {
-            if (!OptionsView.ShowCardCaption || GridControl.RowHeadersWidth <= 0)
+            if (!GridControl.RowHeadersVisible || GridControl.RowHeadersWidth <= 0)
             {
                 return;
             }
@@ -93,8 +94,14 @@ namespace DevExpress.XtraGrid.Views.Layout
                 x += size + 2;
             }
 
-            var caption = string.IsNullOrEmpty(CardCaptionFormat) ? string.Empty : string.Format(CardCaptionFormat.Replace("{0}", (e.RowIndex + 1).ToString()).Replace("{1}", RowCount.ToString()));
-            TextRenderer.DrawText(e.Graphics, caption, GridControl.Font, new Rectangle(x, header.Y, header.Right - x, header.Height), GridControl.ForeColor, TextFormatFlags.VerticalCenter | TextFormatFlags.EndEllipsis);
+            TextRenderer.DrawText(e.Graphics, GetCardCaption(e.RowIndex), GridControl.Font, new Rectangle(x, header.Y, header.Right - x, header.Height), GridControl.ForeColor, TextFormatFlags.VerticalCenter | TextFormatFlags.EndEllipsis);
+        }
+
+        /// <summary>The card's caption from CardCaptionFormat: {0} the card's number, {1} the card count, {2}, {3}... the display texts of the columns in order.</summary>
+        public string GetCardCaption(int rowHandle)
+        {
+            var values = new object[] { rowHandle + 1, RowCount }.Concat(Columns.Select(c => GetRowCellDisplayText(rowHandle, c))).ToArray();
+            return string.IsNullOrEmpty(CardCaptionFormat) ? string.Empty : string.Format(CardCaptionFormat, values);
         }
 
         public LayoutViewOptionsView OptionsView { get; } = new LayoutViewOptionsView();
