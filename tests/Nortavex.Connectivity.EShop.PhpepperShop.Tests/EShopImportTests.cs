@@ -33,6 +33,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			public readonly Dictionary<string, byte[]> Files = new Dictionary<string, byte[]>();
 			public readonly List<string> Requests = new List<string>();
 			public string OrdersFile;
+			public string CustomersFile;
 
 			public void Connect(string url, string user, SecureString securePassword) { }
 			public void UploadFile(string path, byte[] data) => Files[path] = data;
@@ -47,6 +48,8 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 				Requests.Add(url);
 				if (url.Contains("do=get_bestellungen"))
 					Files["shop/Admin/caller/cli_datenaustausch/get_bestellungen_out.xml"] = Encoding.UTF8.GetBytes(OrdersFile);
+				if (url.Contains("do=get_kunden"))
+					Files["shop/Admin/caller/cli_datenaustausch/get_kunden_out.csv"] = Encoding.UTF8.GetBytes(CustomersFile);
 			}
 		}
 
@@ -208,6 +211,60 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			// The user keeps the imported account.
 			Assert.Equal(40L, always.CheckDuplicates(existing).Id);
 			Assert.Equal((0, 1, 1), (off.Matches.Asked, onlyNew.Matches.Asked, always.Matches.Asked));
+		}
+
+		/// <summary>
+		/// The customer import of connector 3 with the mappings as Initialize loads them: the defaults, the
+		/// connector's own mapping XML merged over them. Writing the account reports to the test (the test
+		/// portal lacks the configured objects an item is created from): the account's fields as the mapping
+		/// gives them from the customer's record.
+		/// </summary>
+		private sealed class CustomerImport : EShopImport
+		{
+			public readonly Shop Shop = new Shop();
+			public readonly List<string> Written = new List<string>();
+
+			public CustomerImport(string connectorMappings) : base(3)
+			{
+				ContainerFactory.RegisterInstance<ICurrencyCalculator>(c => CurrencyCalculator.CreateTestInstance(new Currencies()));
+				ContainerFactory.RegisterInstance<IMatchFinder>(c => new Matches());
+				typeof(EShopBase).GetProperty("Settings", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+					.SetValue(this, new ConnectorSettings());
+				m_MappingRepository = new MappingRepository(Settings);
+				m_MappingRepository.LoadDefaultMappings();
+				m_MappingRepository.Parse(connectorMappings, true);
+				m_Connector = new EShopConnectorHelper(Shop, Shop);
+			}
+
+			protected override ItemUniqueId ImportAccount(OblaTec.BW2Browser.Database.DBScript dbs, IShopData data, Mapping.ExecutionContext context,
+				long accountId, string key, Mapping.Mapping customerMapping, IMatchFinder matchFinder)
+			{
+				Written.Add(customerMapping.Name + ": " + string.Join("|", customerMapping.Items.Select(item =>
+					item is ImportKey k ? k.PrimeName + "=" + k.GetValue(data)
+					: item is ImportIsIndividualAccount i ? "individual=" + i.GetValue(data)
+					: ((PropertyMapping)item).PrimeName + "=" + data[((PropertyMapping)item).ShopName])));
+				// The account the script writes, as the portal knows it afterwards.
+				var guid = Guid.NewGuid().ToString();
+				LoggedInPortal.Known(guid, 80 + Written.Count);
+				return new ItemUniqueId(0, 7, guid);
+			}
+		}
+
+		[Fact]
+		public void A_connector_with_the_default_mappings_imports_the_shops_customers()
+		{
+			LoggedInPortal.Begin("terpAccounts.Account_InterfaceKey1", "terpAccountsContacts.AccountContact_InterfaceKey1", "terpSalesDocuments.SalesDocument_InterfaceKey1");
+			Begin();
+			// The connector's mapping XML: the city goes to the account's first address line too.
+			var import = new CustomerImport("<Connector><Mappings><Mapping name='IndividualAccount'>" +
+				"<Property><Shop name='Ort'/><Prime name='Account_AddressLine1'/></Property></Mapping></Mappings></Connector>");
+			import.Shop.CustomersFile = "Kunden_Nr;Firma;Nachname;Vorname;Strasse;PLZ;Ort;Telefon;E-Mail\n17;;Meier;Anna;Gasse 1;3000;Bern;031 123;anna@example.org\n";
+
+			import.ImportCustomers();
+
+			Assert.Equal(new[] { "IndividualAccount: Account_InterfaceKey1=PepperEShop_17|individual=True|Account_LastName=Meier|Account_FirstName=Anna|" +
+				"Account_Street=Gasse 1|Account_PostalCode=3000|Account_City=Bern|Account_Phone1=031 123|Account_Email1=anna@example.org|Account_AddressLine1=Bern" }, import.Written.ToArray());
+			Assert.Contains(LoggedInPortal.Statements, s => s.Contains("WHERE Account_InterfaceKey1 = 'PepperEShop_17'"));
 		}
 
 		private sealed class CustomImport : EShopsImport, ICustomEShopImport
