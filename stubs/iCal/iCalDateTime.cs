@@ -12,10 +12,11 @@ namespace iCal
 		}
 
 		/// <summary>
-		/// A UTC value stays UTC; a local or unspecified value is written without zone (floating).
+		/// A value without a time of day is a date; otherwise a UTC value stays UTC and a local or
+		/// unspecified value is written without zone (floating).
 		/// </summary>
 		public iCalDateTime(DateTime value)
-			: this(Create(value, value.Kind == DateTimeKind.Utc ? CalDateTime.UtcTzId : null))
+			: this(Create(value, value.TimeOfDay != TimeSpan.Zero && value.Kind == DateTimeKind.Utc ? CalDateTime.UtcTzId : null, value.TimeOfDay != TimeSpan.Zero))
 		{
 		}
 
@@ -23,9 +24,9 @@ namespace iCal
 		/// CalDateTime(DateTime, string, bool) by reflection: the compiler would else need the
 		/// strong-named Portable.System.DateTimeOnly that its other constructors name.
 		/// </summary>
-		private static CalDateTime Create(DateTime value, string tzId)
+		private static CalDateTime Create(DateTime value, string tzId, bool hasTime)
 		{
-			return (CalDateTime)Activator.CreateInstance(typeof(CalDateTime), value, tzId, true);
+			return (CalDateTime)Activator.CreateInstance(typeof(CalDateTime), value, tzId, hasTime);
 		}
 
 		internal CalDateTime Inner { get; }

@@ -5,6 +5,7 @@ using iCal;
 using Nortavex.Business.CRM.Activity;
 using Nortavex.Connectivity.Calendar.Exporter;
 using Nortavex.Connectivity.Calendar.Importer;
+using Nortavex.Connectivity.EShop.PhpepperShop.Tests;
 using Xunit;
 
 namespace Nortavex.Connectivity.Calendar.Tests
@@ -43,6 +44,39 @@ namespace Nortavex.Connectivity.Calendar.Tests
 			Assert.Equal("Private", calendarEvent.Summary);
 			Assert.True(string.IsNullOrEmpty(calendarEvent.Location));
 			Assert.Equal("uid-7", calendarEvent.UID);
+		}
+
+		[Fact]
+		public void ImportedAllDayAppointment_IsExportedAllDayWithItsPlainRemarks()
+		{
+			File.WriteAllText(this.filePath, "BEGIN:VCALENDAR\r\nVERSION:2.0\r\nPRODID:-//test//EN\r\nBEGIN:VEVENT\r\nUID:day-1\r\n" +
+				"DTSTART;VALUE=DATE:20260302\r\nDTEND;VALUE=DATE:20260303\r\nSUMMARY:Holiday\r\nDESCRIPTION:Office closed\r\nEND:VEVENT\r\nEND:VCALENDAR\r\n");
+			var imported = new ICalParser().GetICalendar(this.filePath).Events.Single();
+			// The appointment as the import stores it (CreateStrategy): the plain description as its
+			// remarks, a one-day event from midnight to the same midnight; as the export's query reads it.
+			LoggedInPortal.Begin();
+			var id = 700L;
+			foreach (var known in new[] { Nortavex.Business.Constants.Common.Dimensions.SecurityPublic, Nortavex.Business.Constants.Common.Dimensions.SecurityPrivate,
+				Nortavex.Business.Constants.Common.Dimensions.PriorityHigh, Nortavex.Business.Constants.Common.Dimensions.PriorityVeryHigh, Nortavex.Business.Constants.Activities.Objects.AppointmentResource })
+				LoggedInPortal.Known(known.Guid, id++);
+			var row = new OblaTec.BW2Browser.Tools.Table();
+			foreach (var column in new[] { "Activity_ID", "Activity_Subject", "Activity_DateStart", "Activity_DateEnd", "Activity_Location", "Activity_Remarks",
+				"Activity_Private_Dimension_ID", "Activity_Priority_Dimension_ID", "Activity_DateReminder", "VisibleActivity_ID",
+				"Activity_AssignedTo_Personnel_ID", "Activity_AssignedTo_Team_ID", "CalendarActivity_CalendarUID" })
+				row.Columns.Add(column, column.EndsWith("ID") ? OblaTec.BW2Global.DataTypeEnum.tLong : column.Contains("Date") ? OblaTec.BW2Global.DataTypeEnum.tDate : OblaTec.BW2Global.DataTypeEnum.tString);
+			row.Rows.Add(1);
+			foreach (var value in new object[] { "Activity_ID", 4L, "Activity_Subject", imported.Summary, "Activity_DateStart", imported.Start.Local, "Activity_DateEnd", imported.End.Local.AddDays(-1),
+				"Activity_Location", "", "Activity_Remarks", imported.Description, "Activity_Private_Dimension_ID", 700L, "Activity_DateReminder", DateTime.MinValue, "VisibleActivity_ID", 4L, "CalendarActivity_CalendarUID", imported.UID }
+				.Select((v, i) => new { v, i }).GroupBy(x => x.i / 2, x => x.v))
+				row.SetValue(0, (string)value.First(), value.Last());
+			var calendar = new iCalendar();
+
+			new ExportAppointmentStrategy().Do(calendar, new PortalCalendarItem(row, 0));
+			new iCal.Serialization.iCalendar.iCalendarSerializer().Serialize(calendar, this.filePath);
+
+			var exported = File.ReadAllText(this.filePath);
+			Assert.Contains("DTSTART;VALUE=DATE:20260302", exported);
+			Assert.Equal("Office closed", new ICalParser().GetICalendar(this.filePath).Events.Single().Description);
 		}
 
 		[Fact]

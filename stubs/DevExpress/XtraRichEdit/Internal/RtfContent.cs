@@ -75,12 +75,17 @@ namespace DevExpress.XtraRichEdit.Internal
 			return new RtfContent(result.ToString());
 		}
 
-		internal static RtfNode Parse(string source)
+		internal static bool IsRtf(string source)
 		{
 			int pos = source.IndexOf('{');
-			if (pos < 0 || !source.Substring(pos).StartsWith("{\\rtf", StringComparison.Ordinal))
+			return pos >= 0 && source.Substring(pos).StartsWith("{\\rtf", StringComparison.Ordinal);
+		}
+
+		internal static RtfNode Parse(string source)
+		{
+			if (!IsRtf(source))
 				throw new FormatException("The document is not in RTF format.");
-			pos++;
+			int pos = source.IndexOf('{') + 1;
 			var group = ParseGroup(source, ref pos);
 			return group;
 		}

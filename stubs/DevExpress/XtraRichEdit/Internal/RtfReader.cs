@@ -48,6 +48,13 @@ namespace DevExpress.XtraRichEdit.Internal
 
 		public static DocModel Read(string rtf)
 		{
+			// Text that is not RTF is read as plain text.
+			if (!RtfContent.IsRtf(rtf))
+			{
+				var plain = new DocModel();
+				plain.SetPlainText(rtf);
+				return plain;
+			}
 			var reader = new RtfReader();
 			var root = RtfContent.Parse(rtf);
 			reader.ReadHeader(root);
