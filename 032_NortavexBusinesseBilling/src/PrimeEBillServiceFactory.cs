@@ -233,9 +233,7 @@ namespace Nortavex.Business.eBilling
 			if (dt.RowCount > 0)
 			{
 				configXML = (string)dt.GetValue("ExternalConnector_ConfigXML");
-				// The cast assumes the ID column arrives as a boxed int; a value of any other
-				// boxed type would throw here.
-				eBillServiceConnectorID = (int)dt.GetValue("EBillServiceConnector_ID");
+				eBillServiceConnectorID = Convert.ToInt64(dt.GetValue("EBillServiceConnector_ID"));
 			}
 			else
 			{

@@ -16,7 +16,7 @@ Namespace Sales.Documents
                 If factoryInstance Is Nothing Then
                     Dim fType As Type = Portal.CurrentInstance.Application.BusinessItems.GetType("Nortavex.Business.eBilling.PrimeEBillServiceFactory")
                     If fType IsNot Nothing Then
-                        factoryInstance = CType(Activator.CreateInstance(fType), Nortavex.Connectivity.eBilling.IEBillServiceFactory)
+                        factoryInstance = CType(Activator.CreateInstance(fType, Portal.CurrentInstance), Nortavex.Connectivity.eBilling.IEBillServiceFactory)
                     End If
                 End If
             End SyncLock
