@@ -28,7 +28,9 @@ Public Class ExcelImportTests
             link.GetType().GetField("m_DataType", flags).SetValue(link, BusinessProperty.BusinessPropertyDataTypeEnum.tID)
             Dim item = LoggedInPortal.OpenedItem(2, 0, "Product_Unit_ID", 0L)
             GetType(ImportBase).GetField("m_ExcelDataRowIndex", flags).SetValue(import, 2)
-            GetType(ImportBase).GetMethod("SetValues", flags).Invoke(import, {item, New Hashtable From {{2, link}}, ""})
+            ' The link property under its column's index, as GetProperties maps the columns read.
+            Dim column = CType(GetType(XL.Import).GetProperty("Columns", flags).GetValue(import), Hashtable)("product_unit_id")
+            GetType(ImportBase).GetMethod("SetValues", flags).Invoke(import, {item, New Hashtable From {{column, link}}, ""})
             Assert.Equal(42L, CLng(item.Properties("Product_Unit_ID").Value))
         Finally
             IO.File.Delete(file)
