@@ -43,13 +43,19 @@ Public Module Program
             End Using
         Loop
 
-        app.StartItem = app.OpenItem(app.Portal.GUID)
-        Dim mainForm As New OblaTec.BW2Browser.ApplicationMainForm()
-        mainForm.IsMainForm = True
-        mainForm.Text = Title & " - " & portalName
-        System.Windows.Forms.Application.Run(mainForm)
+        System.Windows.Forms.Application.Run(ShowStartItem(app))
         app.Close()
     End Sub
+
+    ''' <summary>
+    ''' Opens the portal's start item, makes it the application's start item and shows it in its own
+    ''' form, which the start item (an ExplorerBase) marks as the main window; returns that form.
+    ''' </summary>
+    Public Function ShowStartItem(app As OblaTec.BW2Browser.Application) As Form
+        app.StartItem = app.OpenItem(app.Portal.GUID)
+        app.StartItem.Show()
+        Return app.StartItem.Host.GetForm()
+    End Function
 
     ''' <summary>
     ''' The first portal entry of Portals.xml, which the framework has already read and checked.

@@ -597,7 +597,7 @@ Namespace BusinessObjects
             End Try
           End If
           ' Non-security failures are rethrown wrapped, with the item GUID in the message.
-          Throw New BW2Exception("Unable To OpenItem: " & BR.m_GUID & " => " & ex.Message)
+          Throw New BW2Exception("Unable To OpenItem: " & BR.m_GUID & " => " & ex.Message, ex)
         Finally
           ' Runs on success too; the constructor's references are dropped once bi is built.
           BR.m_BInfo = Nothing

@@ -768,8 +768,8 @@ Namespace BusinessObjects
                 Throw
             Catch ex As System.Exception
                 ' Other failures become a plain Exception carrying the class name and the original
-                ' message.
-                Throw New System.Exception("unable to create class: " + BR.m_BInfo.BrowserClass + " - " + ex.Message)
+                ' message, with the original exception as its inner exception.
+                Throw New System.Exception("unable to create class: " + BR.m_BInfo.BrowserClass + " - " + ex.Message, ex)
             End Try
 
         End Function
