@@ -706,7 +706,7 @@ Namespace Infos
                             dbs.AddBeginTransaction()
                             dbs.AddCommitAllTransactionsOnExecute()
                             dbs.AddSQL("DELETE FROM tbw2ItemsReads WHERE ItemRead_User_ID=" & ID & " AND ItemRead_Item_ID=" & ItemID)
-                            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, ItemID, boid, ID, ID, "", "")
+                            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemUnreadEvent, ItemID, boid, ID, ID, "", "")
                             dbs.Execute()
                         End Using
                         m_ItemReads.Remove(ItemID)
@@ -758,7 +758,7 @@ Namespace Infos
 
                             dbs.AddSQLIgnoreException("DELETE FROM tbw2ItemsReads WHERE ItemRead_User_ID=" & ID & " AND ItemRead_Item_ID=" & itemId)
                             Dim boid = m_Portal.GetItemBOID(itemId)
-                            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, itemId, boid, ID, ID, "", "")
+                            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemUnreadEvent, itemId, boid, ID, ID, "", "")
                         Next
                         dbs.Execute()
                     End Using
@@ -1025,8 +1025,8 @@ Namespace Infos
         End Sub
 
         ''' <summary>
-        ''' userId 0 means this user. The existence check wraps the insert or delete and both
-        ''' events, so events are posted only when a row actually changes. ID is passed as the
+        ''' userId 0 means this user. The existence check wraps the insert or delete and the
+        ''' event, so the event is posted only when a row actually changes. ID is passed as the
         ''' acting user and userId as the affected one.
         ''' </summary>
         Private Sub SetItemReadByIdSqlString(dbs As Database.DBScript, itemIdSqlString As String, itemBoid As Long, userId As Long, isRead As Boolean)
@@ -1051,7 +1051,6 @@ Namespace Infos
                 serverEventType = ServerEventEnum.ItemUnreadEvent
             End If
 
-            m_Portal.PostServerEvent(dbs, ServerEventEnum.ItemReadEvent, itemIdSqlString, CStr(itemBoid), ID, userId, "", "")
             m_Portal.PostServerEvent(dbs, serverEventType, itemIdSqlString, CStr(itemBoid), ID, userId, "", "")
             dbs.AddEndIf()
 
