@@ -232,9 +232,7 @@ namespace Nortavex.Business.eBilling
                 var results = new Dictionary<long, InvoiceStatus>(ResultsTable.RowCount);
                 for (var i = 0; i < ResultsTable.RowCount; i++)
                 {
-                    // The column is cast to int by unboxing, so it has to come back as a 32-bit
-                    // integer for this cast to succeed.
-                    var salesDocId = (int)ResultsTable.GetValue(i, "EBillServiceInvoice_SalesDocument_ID");
+                    var salesDocId = Convert.ToInt64(ResultsTable.GetValue(i, "EBillServiceInvoice_SalesDocument_ID"));
                     var eBillServiceInvoiceStatus = (InvoiceStatus)Convert.ToByte(ResultsTable.GetValue(i, "EBillServiceInvoice_Status"));
                     results.Add(salesDocId, eBillServiceInvoiceStatus);
                 }

@@ -115,8 +115,8 @@ namespace Nortavex.Business.eBilling
             Connectivity.eBilling.EBillService.ts.TraceEvent(System.Diagnostics.TraceEventType.Verbose, 0, "Collecting necessary data complete");
 
             // extract invoice data
-            int AccountIDDeliveryAddress = (int)invoiceData.GetValue("SalesDocument_AddressDeliveryNoteTo_Account_ID");
-            int AccountIDInvoiceAddress = (int)invoiceData.GetValue("SalesDocument_AddressInvoiceTo_Account_ID");
+            long AccountIDDeliveryAddress = Convert.ToInt64(invoiceData.GetValue("SalesDocument_AddressDeliveryNoteTo_Account_ID"));
+            long AccountIDInvoiceAddress = Convert.ToInt64(invoiceData.GetValue("SalesDocument_AddressInvoiceTo_Account_ID"));
             long DimIDinvoiceLanguage = Convert.ToInt64(invoiceData.GetValue("SalesDocument_Language_Dimension_ID"));
             // The language number is the dimension's name parsed as an integer; Convert.ToInt32
             // throws if that name is not numeric.
@@ -283,7 +283,7 @@ namespace Nortavex.Business.eBilling
             // Ignore text type line-items
             for (int i = 0; i < lineItems.RowCount; i++)
             {
-                int BOID = (int)lineItems.GetValue(i, "SalesDocumentItem_BOID");
+                long BOID = Convert.ToInt64(lineItems.GetValue(i, "SalesDocumentItem_BOID"));
                 string BOGUID = OblaTec.BW2Browser.Portal.CurrentInstance.GetItemGUIDbyID(BOID);
                 // Only line items whose business object matches one of these three GUIDs are
                 // written; every other row, such as text lines, is skipped without error. The
@@ -417,11 +417,11 @@ namespace Nortavex.Business.eBilling
             XmlElement xmlLineItem = document.CreateElement("LineItem");
 
             string LineItemType = "NORMAL";
-            string LineItemId = ((int)lineItem.GetValue(rowNumber, "SalesDocumentItem_ID")).ToString();
+            string LineItemId = Convert.ToInt64(lineItem.GetValue(rowNumber, "SalesDocumentItem_ID")).ToString();
             string LineItemProductGroup = "";
             string LineItemProductSubGroup = "";
 
-            int subGroupID = (int)lineItem.GetValue(rowNumber, "Product_Group_Dimension_ID");
+            long subGroupID = Convert.ToInt64(lineItem.GetValue(rowNumber, "Product_Group_Dimension_ID"));
             // A zero group id means the product has no group. A parent id of zero leaves
             // ProductGroup empty while ProductSubGroup is still written.
             if (subGroupID != 0)

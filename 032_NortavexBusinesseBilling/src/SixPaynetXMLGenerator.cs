@@ -90,7 +90,7 @@ namespace Nortavex.Business.eBilling
 
             // The language dimension's name is parsed as an integer, so that name must hold a
             // numeric language number or this throws.
-            var languageNo = Convert.ToInt64((int) invoiceAndReceiverTable.GetValue("SalesDocument_Language_Dimension_ID"));
+            var languageNo = Convert.ToInt64(invoiceAndReceiverTable.GetValue("SalesDocument_Language_Dimension_ID"));
             int intLanguageNo = Convert.ToInt32(
                 Portal.CurrentInstance.Cache.GetItemText(Convert.ToInt32(languageNo), "[{Dimension_Name}]"));
 
@@ -367,7 +367,7 @@ namespace Nortavex.Business.eBilling
             name_address.AppendChild(line35);
 
             // A country dimension of 0 means none is set, so no Country element is written.
-            if ((int)dataTable.GetValue("Account_Country_Dimension_ID") != 0)
+            if (Convert.ToInt64(dataTable.GetValue("Account_Country_Dimension_ID")) != 0)
             {
                 line35 = document.CreateElement("Country");
                 // The country is written as the dimension code in the invoice language, not as the
@@ -434,7 +434,7 @@ namespace Nortavex.Business.eBilling
             var esrSlipNumber = (string)billerData.GetValue("BankAccount_DepSlipNumber1");
 
             string sReference = (string) invoiceAndReceiverData.GetValue("SalesDocument_AdditionalReference");
-            long docId = (int) invoiceAndReceiverData.GetValue("SalesDocument_ID");
+            long docId = Convert.ToInt64(invoiceAndReceiverData.GetValue("SalesDocument_ID"));
 
 
             // An ISR reference cannot be built without the bank account's slip number, so its

@@ -34,4 +34,17 @@ Public Class EBillingTests
         End Try
     End Sub
 
+    ' The statuses a status update hands to the factory's completion handler are the e-bill
+    ' invoice store's last rows, read through the protocol the factory gives each service; the
+    ' portal returns the sales document id (bigint) as Int64.
+    <Fact>
+    Public Sub TheLastStatusesAreReadFromTheStoreAsThePortalReturnsThem()
+        LoggedInPortal.Begin()
+        LoggedInPortal.Rows("FROM terpEBillServiceInvoices E", "EBillServiceInvoice_SalesDocument_ID, EBillServiceInvoice_Status", 500L, 6L)
+
+        Dim statuses = New Nortavex.Business.eBilling.EBillPrimeProtocol().GetLastInvoiceStatuses(Company, {500L})
+
+        Assert.Equal(InvoiceStatus.Confirmed, statuses(500L))
+    End Sub
+
 End Class
