@@ -32,7 +32,7 @@ Namespace BusinessObjects
 
         Friend m_ClassGUID As String
 
-        Friend m_Initializing As Boolean
+        Friend m_Initializing As Boolean = True
         Friend WithEvents m_BusinessObjectInfo As BusinessObjectInfo
         Friend m_BusinessSolutionInfo As BusinessSolutionInfo
         Friend m_AssignedBusinessSolutionInfo As BusinessSolutionInfo
@@ -114,7 +114,7 @@ Namespace BusinessObjects
         Private currentCaption As String
 
         Friend m_Extenders As List(Of BusinessItemExtender)
-        Private ReadOnly serverEventServiceLazy As Lazy(Of IServerEventService)
+        Private ReadOnly serverEventServiceLazy As New Lazy(Of IServerEventService)(Function() ContainerFactory.GetItem(Of IServerEventService)(Nothing))
         Private m_ActionCallerInfo As ActionCallerInfo
         Private m_PostingServerEvent As Boolean
         Friend m_OpenInEditMode As Boolean
