@@ -10,7 +10,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
     /// </summary>
     public class PrintCommand : BaseCommand
     {
-        private readonly Portal portal;
+        private readonly Portal portal = Portal.CurrentInstance;
 
         private readonly DocumentModel document;
         
@@ -24,10 +24,6 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
             Level = 2;
         }
 
-        /// <summary>
-        /// The portal field is never assigned by this constructor, so the call to
-        /// FileHelper.PrintDocument receives null.
-        /// </summary>
         public PrintCommand(DocumentModel document)
             : this(document.Operations)
         {
