@@ -23,4 +23,26 @@ Public Class BusinessItemTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' An item opened read-only is still being created while its class adds properties by code
+    ''' (the e-shop's connector settings do so): such a property takes its value.
+    ''' </summary>
+    <Fact>
+    Public Sub APropertyAddedByCodeWhileAReadOnlyItemIsCreatedTakesItsValue()
+        Dim request As New BusinessItemConstructor(LoggedInPortal.Portal())
+        request.m_ReadOnly = True
+        BusinessItemConstructor.m_constructors(Threading.Thread.CurrentThread) = request
+        Try
+            Dim bi As New BusinessItem()
+            bi.m_Portal = request.Portal
+            bi.m_ReadOnly = request.m_ReadOnly
+            bi.m_Properties = New BusinessProperties(Nothing, bi)
+            Dim added = bi.Properties.Add("Runtime_ExternalConnectorUser_Password", BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            added.Value = "secret"
+            Assert.Equal("secret", added.Value)
+        Finally
+            BusinessItemConstructor.m_constructors.Remove(Threading.Thread.CurrentThread)
+        End Try
+    End Sub
+
 End Class
