@@ -41,7 +41,7 @@ Partial Public Class TreeGrid
     'Application & portal events
 
     Private WithEvents m_FilterTop_List As Tools.ListItems
-    Private WithEvents m_AutoScrolling As System.Windows.Forms.Timer
+    Private WithEvents m_AutoScrolling As New System.Windows.Forms.Timer
 
     ' Our tool bar
     Private WithEvents m_TB_Standard As ToolBar

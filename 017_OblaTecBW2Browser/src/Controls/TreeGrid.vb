@@ -15,7 +15,7 @@ Namespace Controls
     Private m_SearchTextMenuItemWidth As Integer
     Private m_IgnoreSetLocalSearchFocus As Boolean
     Private m_DropIntention As Tools.DropIntention
-    Private m_RequiredFieldNames As ArrayList
+    Private m_RequiredFieldNames As New ArrayList
     Public DeletionPromptKey As String
     Private m_CachedProperties As SortedList
     Private m_LockBehaviour As TriState
@@ -29,7 +29,7 @@ Namespace Controls
     Private m_IsLayoutSet As Boolean
     Private m_LayoutInitialised As Boolean
     Private m_LayoutSelectedNewButton As String
-    Private m_AsyncTableConsumers As ArrayList
+    Private m_AsyncTableConsumers As New ArrayList
     Private m_IsAbleToReceiveMoreData As Boolean
     Private m_RememberedCurrentRow As Integer
     Private m_SelectLastRow As Boolean
@@ -47,7 +47,7 @@ Namespace Controls
     Private m_TooltipRow As TGHeaders.TGHeader
     Private m_TooltipPart As TGHeaders.TGHeader.Part
     Private m_AddedColumns As ArrayList
-    Private m_ComputedColumns As HashSet(Of String)
+    Private m_ComputedColumns As New HashSet(Of String)
     Private m_IgnoreSaveUsersettings As Boolean
     ''' <summary>
     ''' This public field and m_IgnoreEvents below are separate storage; setting one does not change
@@ -59,7 +59,7 @@ Namespace Controls
     Private m_IgnoreErrorMessage As Boolean
     Private m_MultipleDeletionExceptions As Hashtable
     Private m_NextID As Long
-    Private m_RememberedSelectedIDs As Hashtable
+    Private m_RememberedSelectedIDs As New Hashtable
     Private m_CollectSavedIDs As ArrayList
     Private m_CollectDeletedIDs As ArrayList
     Private m_CollectCreatedIDs As ArrayList
@@ -81,18 +81,18 @@ Namespace Controls
     Private m_NeedsRetranslate As Boolean
     Private m_NewItemID As Long
     Friend m_HeaderGUIDs As Hashtable
-    Friend m_HiddenHeaders As TGHeaders
-    Friend m_PoolHeaders As TGHeaders
-    Friend m_RowGCHeaders As TGHeaders
-    Friend m_ColGCHeaders As TGHeaders
-    Friend m_MeasuresHeaders As TGHeaders
-    Friend m_ColumnHeaders As TGHeaders
+    Friend m_HiddenHeaders As New TGHeaders(Me, False)
+    Friend m_PoolHeaders As New TGHeaders(Me, False)
+    Friend m_RowGCHeaders As New TGHeaders(Me, False)
+    Friend m_ColGCHeaders As New TGHeaders(Me, False)
+    Friend m_MeasuresHeaders As New TGHeaders(Me, False)
+    Friend m_ColumnHeaders As New TGHeaders(Me, True)
     Private m_HolderLayoutHeaders() As Byte
     Private m_HolderLayoutDefaults() As Byte
-    Private m_VisibleColumnsHeaders As TGHeaders
-    Private m_VisibleRowsHeaders As TGHeaders
+    Private m_VisibleColumnsHeaders As New TGHeaders(True, Me)
+    Private m_VisibleRowsHeaders As New TGHeaders(True, Me)
     Private m_MeasuresCountNormal As Boolean
-    Private m_MeasuresHeadersNormal As TGHeaders
+    Private m_MeasuresHeadersNormal As New TGHeaders(True, Me)
     Private m_Moving As Boolean
     Private m_MoveOffset As System.Drawing.Point
     Private m_MovePic As System.Drawing.Bitmap
@@ -154,7 +154,7 @@ Namespace Controls
     Private m_HierarchicalLevelColumn As String
     Private m_HierarchicalBW2CodeColumn As String = "BW2WBSCode"
     Private m_HierarchicalIsParentColumn As String
-    Private m_HierarchicalCreatedItems As Hashtable
+    Private m_HierarchicalCreatedItems As New Hashtable
     Private m_HierarchicalBW2OrderColumn As String = "BW2Order"
     Private m_HierarchicalBW2LevelColumn As String = "BW2Level"
     Private m_HierarchicalBW2HasChildrenColumn As String = "BW2HasChildren"
@@ -182,17 +182,17 @@ Namespace Controls
     Private m_LastColNodeIndex As Integer
     Private m_OutlookStyleBIG_PicSize As Integer
     Private m_OutlookStyleBIG_RowHeight As Integer
-    Private m_ColNodesWidths As Hashtable
+    Private m_ColNodesWidths As New Hashtable
     Friend WithEvents m_App As Application
     Friend m_Rules As TGRules
-    Private m_ListFilters As Grid.Filters.ListFilters
+    Private m_ListFilters As New Grid.Filters.ListFilters(Me)
     Friend m_FilterControls As ArrayList
     Private m_FillFiltersControls As Boolean
     Private m_TopFilterSet As Boolean
     Private m_FilterLocal_Changed As Boolean
     Private m_FilterLocal As String
-    Private m_FilterLayout As Grid.Filters.TableFilters
-    Private m_FilterExternal As Grid.Filters.TableFilters
+    Private m_FilterLayout As New Grid.Filters.TableFilters
+    Private m_FilterExternal As New Grid.Filters.TableFilters
     Private m_FilterKey As String
     Private m_AdvancedFilterKey As String
     Private m_RibbonMenuKeys As String
@@ -327,8 +327,8 @@ Namespace Controls
     Private m_ShowNotUsedAvailableFields As Boolean
     Private m_GotTableFirst As Boolean
     Private m_EventControlGUIDs() As String
-    Private m_WrapperColumns As TreeGridColumns
-    Private m_WrapperRules As TreeGridRules
+    Private m_WrapperColumns As New TreeGridColumns(Me)
+    Private m_WrapperRules As New TreeGridRules(Me)
     Friend m_Style As StyleTypes
     Private m_DrawingStyle As DrawingStyleTypes
     Private m_BehaviourStyle As BehaviourStyleTypes
@@ -359,7 +359,7 @@ Namespace Controls
     Private m_RowGCVisible As Boolean
     Private m_HeadersVisible As Boolean
     Private m_FixColumns As Integer
-    Private m_DefaultValues As DefaultValues
+    Private m_DefaultValues As New DefaultValues(Me)
     Private m_txtTitleBW2Notification As String
     Private m_txtTitleBW2StatementError As String
     Private m_IgnoreResetUsersettings As Boolean
@@ -369,7 +369,7 @@ Namespace Controls
     Private dataProvider As IControlTableDataProvider
     Private m_updated As Boolean
     Private m_UserSettingsLoaded As Boolean
-    Private m_SQLAdditionalRestrictionsHT As IDictionary(Of String, String)
+    Private m_SQLAdditionalRestrictionsHT As IDictionary(Of String, String) = New Dictionary(Of String, String)(StringComparer.InvariantCultureIgnoreCase)
     Private m_LastStatement As String
     ''' <summary>
     ''' Shared, so all grids use one instance.
@@ -377,7 +377,7 @@ Namespace Controls
     Private Shared m_ftindex As IFullTextSearch
     Private m_asyncGetTableProvider As AsyncGetTableProvider
     Private m_invalidData As Boolean
-    Private itemDeletedInActionIds As List(Of Long)
+    Private itemDeletedInActionIds As New List(Of Long)
 
     ''' <summary>
     ''' Shared and public, so a change here affects every grid that reads it, not just one.
