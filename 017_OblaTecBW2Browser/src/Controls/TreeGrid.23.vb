@@ -386,8 +386,6 @@ Namespace Controls
                 If Not TypeOf s Is DateTime Then
                     IsDateFormat = False
                     Select Case lower
-                        ' m_OptionalTime must be set before any formatted call, since it is
-                        ' lowered here outside any Try.
                         Case "general date", "long date", "medium date", "short date", "long time", "medium time", "short time", "y", "m", m_OptionalTime.ToLower(CultureInfo.InvariantCulture)
                             IsDateFormat = True
                         Case Else

@@ -22,8 +22,8 @@ Namespace Controls
     Private m_EnableActions As Boolean
     Private m_RememberCollapsed As Hashtable
     Private m_IgnoreRefreshData As Boolean
-    Private m_OptionalTime As String
-    Private m_ShortTimeFormat As String
+    Private m_OptionalTime As String = "Optional Time"
+    Private m_ShortTimeFormat As String = "Short Time"
     Private m_AutosizeToDefault As Boolean
     Private m_SelectedOLAPColumnWidth As AutosizeOLAPColumns
     Private m_IsLayoutSet As Boolean
