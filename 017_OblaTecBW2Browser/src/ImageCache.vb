@@ -158,7 +158,8 @@ Public Class ImageCache
       Dim incompleteIcon As Icon = Icon.FromHandle(resizedIconHandle)
       b = TryCast(incompleteIcon.Clone(), Icon)
       incompleteIcon.Dispose()
-      DestroyIcon(resizedIconHandle)
+      ' user32 exists only on Windows.
+      If Environment.OSVersion.Platform = PlatformID.Win32NT Then DestroyIcon(resizedIconHandle)
     End If
     Return b
 

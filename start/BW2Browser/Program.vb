@@ -18,6 +18,7 @@ Public Module Program
         Dim app As OblaTec.BW2Browser.Application
         Try
             app = New OblaTec.BW2Browser.Application(startupPath)
+            app.Interactive = True
         Catch ex As Exception
             MessageBox.Show(ex.Message, Title, MessageBoxButtons.OK, MessageBoxIcon.Error)
             Return

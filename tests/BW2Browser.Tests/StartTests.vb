@@ -100,6 +100,29 @@ Public Class StartTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The framework as the start sets it up (the Application from out/, interactive, a login that
+    ''' could not reach the portal): the start item's message is shown on screen with no other form
+    ''' open.
+    ''' </summary>
+    <Fact>
+    Public Sub TheStartItemsMessageReachesTheUser()
+        Dim app As New OblaTec.BW2Browser.Application(Path.Combine(Root, "out"), Path.Combine(Root, "out"))
+        Try
+            app.Interactive = True
+            Assert.NotEqual("", app.Login(PortalGuid, "administrator", ""))
+            Dim shown As New Thread(Sub() app.StartItem.MsgBox("Message of the start item", "StartItemMessage"))
+            shown.SetApartmentState(ApartmentState.STA)
+            shown.Start()
+            Assert.True(WaitFor(Function() WindowShown("^StartItemMessage$"), 60), "the message was not shown")
+            Dim box = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().Single(Function(f) f.Text = "StartItemMessage")
+            box.Invoke(Sub() box.Close())
+            Assert.True(shown.Join(60000), "the message did not close")
+        Finally
+            app.Close()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub UnreachablePortalGivesTheProgramsMessage()
         ' Nothing answers on the portal's address while this test runs alone on the port.

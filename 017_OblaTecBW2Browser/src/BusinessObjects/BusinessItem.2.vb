@@ -49,13 +49,6 @@ Partial Public Class BusinessItem
     Public Overloads Function MsgBox(PromptKey As String, Optional TitleKey As String = "Prime", Optional Style As MessageBoxStyle = MessageBoxStyle.Exclamation, Optional Buttons As MessageBoxButtonStyle = MessageBoxButtonStyle.OKOnly, Optional ByVal ReplaceTable As IDictionary = Nothing, Optional ByVal ButtonCaptionKeys As String = "") As MessageBoxButton
 
 
-        ' When called off the UI thread in interactive mode, the same call is re-entered through
-        ' Application.Invoke so the dialog is shown on the UI thread.
-        If Application.Interactive AndAlso Not Application.OnWinFormsUIThread Then
-            Return Application.Invoke(Function() MsgBox(PromptKey, TitleKey, Style, Buttons, ReplaceTable, ButtonCaptionKeys), Nothing)
-        End If
-
-
         Dim Prompt As String = GetCaptionByKey(PromptKey)
 
         If TitleKey = "Prime" AndAlso CaptionExists(BusinessObject.m_CaptionKey) Then
@@ -77,7 +70,9 @@ Partial Public Class BusinessItem
             ButtonCaptionKeys = Join(ButtonCaptions, ";")
         End If
 
-        Return Application.MsgBox(Me, Prompt, Title, Style, Buttons, ReplaceTable, ButtonCaptionKeys)
+        ' Application.Invoke shows the dialog on the UI thread of an open form, or here when no form
+        ' is open.
+        Return Application.Invoke(Function() Application.MsgBox(Me, Prompt, Title, Style, Buttons, ReplaceTable, ButtonCaptionKeys))
     End Function
 
 #Region "Trace"
