@@ -216,10 +216,13 @@ Public Class MenuItem
     End Function
     ''' <summary>
     ''' Setting Nothing removes the key, and the table is created only on the first non-Nothing
-    ''' value. Reading a missing key returns Nothing. A Nothing key is rejected by Hashtable.
+    ''' value. Reading a String key that holds no data returns the child item of that key (callers
+    ''' read children through this default property: toolbar.MenuItem(key)), Nothing if there is
+    ''' none. A Nothing key is rejected by Hashtable.
     ''' </summary>
     Default Public Overloads Property CustomData(ByVal key As Object) As Object
         Get
+            If TypeOf key Is String AndAlso m_Menus IsNot Nothing AndAlso Not CustomDataContainsKey(key) Then Return Item(CStr(key))
             If m_custom Is Nothing Then
                 Return Nothing
             Else
