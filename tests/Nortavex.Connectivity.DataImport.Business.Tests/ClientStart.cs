@@ -57,7 +57,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 
 		/// <summary>
 		/// A business object of the solution, as the login's cache update reads it; a property named
-		/// "table.column" is of that table, the others of the given one. The third property is its text.
+		/// "table.column" is of that table, the others of the given one. The third property, if any, is its text.
 		/// </summary>
 		public static void BusinessObject(long id, string guid, string browserClass, string table, params (string Name, string SqlType, bool Required)[] properties)
 		{
@@ -74,11 +74,12 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 				t.SetValue(r, "SQLDatatype", p.SqlType);
 				t.SetValue(r, "RequiresValue", p.Required);
 			}
-			var format = "[" + properties[2].Name + "]";
+			var text = properties.Length > 2 ? properties[2].Name : "";
+			var format = text == "" ? "" : "[" + text + "]";
 			Definition(Portal.CurrentInstance.ConfigurationInfo.BusinessObjectInfos, id, guid, new Dictionary<string, object>
 			{
 				["BusinessSolutionGUID"] = Solution, ["BrowserClass"] = browserClass, ["CacheDefaultFormatShort"] = format, ["CacheDefaultFormatMedium"] = format,
-				["CacheDefaultFormatLong"] = format, ["CachedProperties"] = properties[2].Name, ["CacheFilter"] = "", ["Code"] = table, ["CaptionKey"] = table, ["ItemTables"] = table, ["Type"] = (byte)1, ["LockMethod"] = (byte)1,
+				["CacheDefaultFormatLong"] = format, ["CachedProperties"] = text, ["CacheFilter"] = "", ["Code"] = table, ["CaptionKey"] = table, ["ItemTables"] = table, ["Type"] = (byte)1, ["LockMethod"] = (byte)1,
 			}, t);
 		}
 
