@@ -37,7 +37,7 @@ namespace Nortavex.CPortalIntegration.Tests
                 ClientStart.BusinessObject(98L, Objects.Document.Guid, "", "terpDocuments", new[] { "ID", "BOID", "Name", "Type", "Subject", "Description", "Version", "Size",
                     "Flag_Dimension_ID", "Priority_Dimension_ID", "Private_Dimension_ID", "Language_Dimension_ID", "Archive", "Versions_AutoSave", "Personnel_ID", "Lock_User_ID",
                     "Lock_Date", "Lock_Computer", "Revision", "Creation_User_ID", "Creation_Date", "Modification_User_ID", "Modification_Date", "SerialLetter_Status_Dimension_ID",
-                    "Web_Active", "IsAttachment" }.Select(n => ("Document_" + n, n.EndsWith("ID") ? "bigint" : n.EndsWith("Date") ? "datetime" : "nvarchar", false)).ToArray());
+                    "Web_Active", "IsAttachment" }.Select(n => ("Document_" + n, n.EndsWith("ID") ? "bigint" : n.EndsWith("Date") ? "datetime" : n == "Archive" || n.EndsWith("Active") || n.StartsWith("Is") || n.EndsWith("Save") ? "bit" : "nvarchar", false)).ToArray());
                 // What the login fills in for the customer portal; the document folders the explorer sets up.
                 var settings = ContainerFactory.GetItem<CPortalConnectionSettings>();
                 settings.BaseUrl = baseUrl;
