@@ -12,6 +12,7 @@ using Nortavex.Connectivity.EShop.PhpepperShop.Mapping;
 using Nortavex.Connectivity.EShop.PhpepperShop.Settings;
 using Nortavex.ObjectModel;
 using OblaTec.BusinessSuite;
+using OblaTec.BW2Global;
 using Xunit;
 
 namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
@@ -213,58 +214,62 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			Assert.Equal((0, 1, 1), (off.Matches.Asked, onlyNew.Matches.Asked, always.Matches.Asked));
 		}
 
-		/// <summary>
-		/// The customer import of connector 3 with the mappings as Initialize loads them: the defaults, the
-		/// connector's own mapping XML merged over them. Writing the account reports to the test (the test
-		/// portal lacks the configured objects an item is created from): the account's fields as the mapping
-		/// gives them from the customer's record.
-		/// </summary>
-		private sealed class CustomerImport : EShopImport
+		/// <summary>The shop of the connector, as a registered custom client of the shop's files and commands.</summary>
+		private sealed class ShopClient : ICustomShopFileClient, ICustomShopCommandClient
 		{
-			public readonly Shop Shop = new Shop();
-			public readonly List<string> Written = new List<string>();
-
-			public CustomerImport(string connectorMappings) : base(3)
-			{
-				ContainerFactory.RegisterInstance<ICurrencyCalculator>(c => CurrencyCalculator.CreateTestInstance(new Currencies()));
-				ContainerFactory.RegisterInstance<IMatchFinder>(c => new Matches());
-				typeof(EShopBase).GetProperty("Settings", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
-					.SetValue(this, new ConnectorSettings());
-				m_MappingRepository = new MappingRepository(Settings);
-				m_MappingRepository.LoadDefaultMappings();
-				m_MappingRepository.Parse(connectorMappings, true);
-				m_Connector = new EShopConnectorHelper(Shop, Shop);
-			}
-
-			protected override ItemUniqueId ImportAccount(OblaTec.BW2Browser.Database.DBScript dbs, IShopData data, Mapping.ExecutionContext context,
-				long accountId, string key, Mapping.Mapping customerMapping, IMatchFinder matchFinder)
-			{
-				Written.Add(customerMapping.Name + ": " + string.Join("|", customerMapping.Items.Select(item =>
-					item is ImportKey k ? k.PrimeName + "=" + k.GetValue(data)
-					: item is ImportIsIndividualAccount i ? "individual=" + i.GetValue(data)
-					: ((PropertyMapping)item).PrimeName + "=" + data[((PropertyMapping)item).ShopName])));
-				// The account the script writes, as the portal knows it afterwards.
-				var guid = Guid.NewGuid().ToString();
-				LoggedInPortal.Known(guid, 80 + Written.Count);
-				return new ItemUniqueId(0, 7, guid);
-			}
+			public static readonly Shop Shop = new Shop();
+			public void Connect(string url, string user, SecureString securePassword) => Shop.Connect(url, user, securePassword);
+			public void UploadFile(string path, byte[] data) => Shop.UploadFile(path, data);
+			public bool CheckFileExists(string path) => Shop.CheckFileExists(path);
+			public void DownloadFile(string path, Stream stream) => Shop.DownloadFile(path, stream);
+			public void DeleteFile(string path) => Shop.DeleteFile(path);
+			public IEnumerable<FtpDirectoryItem> ListDirectory(string path) => Shop.ListDirectory(path);
+			public void ExecuteShopCommand(string url) => Shop.ExecuteShopCommand(url);
+			public void Dispose() { }
 		}
 
 		[Fact]
-		public void A_connector_with_the_default_mappings_imports_the_shops_customers()
+		public void A_connector_initializes_with_the_default_mappings_and_imports_a_customer()
 		{
-			LoggedInPortal.Begin("terpAccounts.Account_InterfaceKey1", "terpAccountsContacts.AccountContact_InterfaceKey1", "terpSalesDocuments.SalesDocument_InterfaceKey1");
-			Begin();
-			// The connector's mapping XML: the city goes to the account's first address line too.
-			var import = new CustomerImport("<Connector><Mappings><Mapping name='IndividualAccount'>" +
-				"<Property><Shop name='Ort'/><Prime name='Account_AddressLine1'/></Property></Mapping></Mappings></Connector>");
-			import.Shop.CustomersFile = "Kunden_Nr;Firma;Nachname;Vorname;Strasse;PLZ;Ort;Telefon;E-Mail\n17;;Meier;Anna;Gasse 1;3000;Bern;031 123;anna@example.org\n";
+			var accountFields = new[] { "Account_ID", "Account_BOID", "Account_LastName", "Account_InterfaceKey1", "Account_IsIndividualAccount", "Account_FirstName",
+				"Account_Street", "Account_HouseNumber", "Account_AddressLine1", "Account_PostalCode", "Account_City", "Account_Phone1", "Account_Email1" };
+			var userFields = new[] { "ExternalConnectorUser_ID", "ExternalConnectorUser_BOID", "ExternalConnectorUser_Username", "ExternalConnectorUser_CustomBit01",
+				"ExternalConnectorUser_PasswordEncrypted", "ExternalConnectorUser_PasswordSalt" };
+			ClientStart.Run(new[] { "tbw2Items.Item_ID", "tbw2Items.Item_BOID", "tbw2Items.Item_Guid", "terpAccountsContacts.AccountContact_InterfaceKey1",
+				"terpSalesDocuments.SalesDocument_InterfaceKey1" }.Concat(accountFields.Select(f => "terpAccounts." + f)).Concat(userFields.Select(f => "terpExternalConnectorsUsers." + f)).ToArray(),
+				LicenseState.Unknown, typeof(OblaTec.BW2Browser.BusinessObjects.BusinessItem), typeof(Nortavex.BW2Client.Extensions.Services.BusinessItemTextService),
+				typeof(CurrencyCalculator), typeof(OblaTec.BusinessSuite.Accounts.Account), typeof(MatchFinder), typeof(EShopImport));
+			ClientStart.BusinessObject(91L, Constants.Accounts.Objects.Account.Guid, "", "terpAccounts",
+				accountFields.Select(f => (f, f.EndsWith("_ID") ? "bigint" : f.EndsWith("BOID") ? "int" : f.StartsWith("Account_Is") ? "bit" : "nvarchar", false)).ToArray());
+			ClientStart.BusinessObject(97L, "5b0c39a3-6d3e-4b8e-9d43-0e3b5a1c0310", typeof(BusinessSuiteBase).FullName, "terpExternalConnectorsUsers",
+				userFields.Select(f => (f, f.EndsWith("_ID") ? "bigint" : f.EndsWith("BOID") ? "int" : f.Contains("Bit") ? "bit" : f.EndsWith("Salt") ? "int" : "nvarchar", false)).ToArray());
+			// The portal's currencies: CHF, the base currency.
+			ContainerFactory.RegisterInstance<ICurrencyCalculator>(c => CurrencyCalculator.CreateTestInstance(new Currencies()));
+			ContainerFactory.RegisterInstance<ICustomShopFileClient>(c => new ShopClient());
+			ContainerFactory.RegisterInstance<ICustomShopCommandClient>(c => new ShopClient());
+			// Connector 3 of shop 5, active, with its file and command users; its own mapping XML is empty.
+			LoggedInPortal.Rows("SELECT EShopConnector_ID FROM terpExternalConnectors", "EShopConnector_ID", 3L);
+			LoggedInPortal.Rows("SELECT * FROM terpExternalConnectors", "ExternalConnector_ID, EShopConnector_Shop_ID, ExternalConnector_URL01, ExternalConnector_URL02, Shop_Company_ID, " +
+				"Shop_CompanySite_ID, Shop_SalesDocument_BusinessObject_ID, Shop_ShippingCosts_Product_ID, Shop_MinOrderSurcharges_Product_ID, Shop_CollectOnDeliveryFee_Product_ID, " +
+				"EShopConnector_ProductCategory_Identifier_Dimension_ID, ExternalConnector_ParamsXML, ExternalConnector_ConfigXML",
+				3L, 5L, "127.0.0.1", "http://127.0.0.1/shop/", 1L, 0L, 21L, 0L, 0L, 0L, 0L, "", "<Connector><Mappings/></Connector>");
+			LoggedInPortal.Rows("WHERE ExternalConnectorUser_Active = 1", "ExternalConnectorUser_ID, ExternalConnectorUser_BOID", 41L, 97L, 42L, 97L);
+			foreach (var (id, ftp, name) in new[] { (41L, true, "ftpuser"), (42L, false, "shopuser") })
+			{
+				LoggedInPortal.Rows("FROM tbw2Items WHERE Item_ID = " + id, "Item_ID, Item_BOID, Item_Guid", id, 97L, Guid.NewGuid().ToString());
+				LoggedInPortal.Rows("WHERE ExternalConnectorUser_ID = " + id, string.Join(", ", userFields), id, 97L, name, ftp, "", 0L);
+			}
+			LoggedInPortal.Rows("FROM terpShopDataExchange", "ShopDataExchange_ID, ShopDataExchange_State, ShopDataExchange_EShopConnector_ID, ShopDataExchange_ObjectType, ShopDataExchange_Data, " +
+				"ShopDataExchange_DataExchangeDate, ShopDataExchange_OriginalDataDate", 7L, 0L, 3L, 0L, new byte[0], DateTime.Today, DateTime.Today);
+			ShopClient.Shop.CustomersFile = "Kunden_Nr;Firma;Nachname;Vorname;Strasse;PLZ;Ort;Telefon;E-Mail\n17;;Meier;Anna;Gasse 1;3000;Bern;031 123;anna@example.org\n";
 
+			var import = ContainerFactory.GetItem<IEShopImport>();
+			import.Initialize();
 			import.ImportCustomers();
 
-			Assert.Equal(new[] { "IndividualAccount: Account_InterfaceKey1=PepperEShop_17|individual=True|Account_LastName=Meier|Account_FirstName=Anna|" +
-				"Account_Street=Gasse 1|Account_PostalCode=3000|Account_City=Bern|Account_Phone1=031 123|Account_Email1=anna@example.org|Account_AddressLine1=Bern" }, import.Written.ToArray());
-			Assert.Contains(LoggedInPortal.Statements, s => s.Contains("WHERE Account_InterfaceKey1 = 'PepperEShop_17'"));
+			// The default mapping's fields of the customer, the shop key with its prefix.
+			Assert.Contains(LoggedInPortal.Statements, s => s.StartsWith("SQL INSERT INTO terpAccounts ( Account_ID, Account_BOID, Account_LastName, Account_InterfaceKey1,") &&
+				s.EndsWith("@1='Meier' @2='PepperEShop_17' @3='Anna' @4='Gasse 1' @5='3000' @6='Bern' @7='031 123' @8='anna@example.org'"));
 		}
 
 		private sealed class CustomImport : EShopsImport, ICustomEShopImport

@@ -155,9 +155,8 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 					var command = br.ReadString();
 					var arg1 = br.ReadString();
 					var arg2 = br.ReadString();
-					if (kind == "XSTR")
-						SkipArgs(br);
-					Statements.Add(command + " " + arg1 + " " + arg2);
+					// A statement with arguments is recorded with their values after it (@1, @2...).
+					Statements.Add(command + " " + arg1 + " " + arg2 + (kind == "XSTR" ? ReadArgs(br) : ""));
 					if (command == "SELECT" || command == "FIRSTOF" || command == "SELECTIGN")
 						selects.Add(new KeyValuePair<string, string>(arg1, arg2));
 				}
@@ -185,21 +184,23 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 				return reply;
 			}
 
-			private static void SkipArgs(BinaryReader br)
+			private static string ReadArgs(BinaryReader br)
 			{
+				var values = "";
 				for (int i = 1, n = br.ReadInt16(); i <= n; i++)
 				{
 					switch (br.ReadByte())
 					{
-						case 1: br.ReadString(); break;
+						case 1: values += " @" + i + "='" + br.ReadString() + "'"; break;
 						case 2: br.ReadBytes(br.ReadInt32()); break;
-						case 3: br.ReadInt64(); break;
+						case 3: values += " @" + i + "=" + new DateTime(br.ReadInt64()).ToString("s"); break;
 						case 4: br.ReadBytes(16); break;
-						case 5: br.ReadDouble(); break;
-						case 6: br.ReadDecimal(); break;
-						case 7: br.ReadSingle(); break;
+						case 5: values += " @" + i + "=" + br.ReadDouble(); break;
+						case 6: values += " @" + i + "=" + br.ReadDecimal(); break;
+						case 7: values += " @" + i + "=" + br.ReadSingle(); break;
 					}
 				}
+				return values;
 			}
 
 			public Task<byte[]> SendRequestAsync(byte[] b, CancellationToken cancelToken) => Task.FromResult(SendRequest(b));
