@@ -41,6 +41,10 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			portal.Application.Interactive = false;
 			foreach (var part in parts)
 				typeof(BusinessItems).GetMethod("ExtractFile", Any).Invoke(portal.Application.BusinessItems(), new object[] { part.Assembly.Location, 2, null });
+			// The login's time zone conversion (none configured: dates are saved as they are).
+			var timeZones = new OblaTec.BW2Browser.TimeZoneConversion.TimeZoneConverter();
+			timeZones.GetType().GetMethod("Initialize", Any).Invoke(timeZones, new object[] { portal });
+			LoggedInPortal.SetField(portal, "m_TimezoneConversion", timeZones);
 			Definition(portal.ConfigurationInfo.BusinessSolutionInfos, 90L, Solution,
 				new Dictionary<string, object> { ["Type"] = (byte)0, ["ManagingPortalGUID"] = "", ["Name"] = "Business" });
 			// The server's licence message: its state, no module leases.

@@ -192,7 +192,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 					switch (br.ReadByte())
 					{
 						case 1: values += " @" + i + "='" + br.ReadString() + "'"; break;
-						case 2: br.ReadBytes(br.ReadInt32()); break;
+						case 2: values += " @" + i + "=" + Convert.ToBase64String(br.ReadBytes(br.ReadInt32())); break;
 						case 3: values += " @" + i + "=" + new DateTime(br.ReadInt64()).ToString("s"); break;
 						case 4: br.ReadBytes(16); break;
 						case 5: values += " @" + i + "=" + br.ReadDouble(); break;
