@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports OblaTec.BW2Browser
+Imports OblaTec.BW2Global
 Imports OblaTec.BW2Browser.Tools
 
 ''' <summary>
@@ -43,7 +44,7 @@ Friend Module FormWithControl
 
     ''' <summary>
     ''' A form layout (version 19, one container) whose container holds one control named
-    ''' "Control1" of the type, 600 x 400 (container and control in their oldest stream versions).
+    ''' "Control1" of the type, 600 x 400 (the control in its oldest stream version).
     ''' </summary>
     Private Function Layout(controlType As String) As Byte()
         Dim ms As New MemoryStream()
@@ -58,8 +59,11 @@ Friend Module FormWithControl
         Next
         bw.Write("") : bw.Write("") : bw.Write("")
         bw.Write(False)
-        ' The container: version 0, one control: its type, then the control's own stream.
-        bw.Write(0) : bw.Write(1) : bw.Write(controlType)
+        ' The container (version 4: in the platform and the web, no pattern), its page (version 3:
+        ' no caption, no roles) with one control: its type, then the control's own stream.
+        bw.Write(4) : bw.Write(True) : bw.Write(True) : bw.Write(False)
+        bw.Write(3) : bw.Write("") : bw.Write(CByte(0)) : bw.Write(0)
+        bw.Write(1) : bw.Write(controlType)
         bw.Write(0) : bw.Write(0) : bw.Write("Control1") : bw.Write(True)
         For i = 1 To 4 : bw.Write(False) : Next
         For i = 1 To 4 : bw.Write(0) : Next
@@ -81,12 +85,6 @@ Friend Module FormWithControl
         If app.StartItem Is Nothing Then
             ' A login leaves a LoginItem as the start item.
             GetType(OblaTec.BW2Browser.Application).GetField("m_StartItem", Flags).SetValue(app, Activator.CreateInstance(GetType(BusinessObjects.LoginItem), Flags, Nothing, {app}, Nothing))
-            ' The licence the login receives (no module of its own for the test's business object).
-            Using ms As New MemoryStream()
-                Call New LicenseInfo().Serialize(New BinaryWriter(ms), LicenseInfo.SerializationTag.ObjectMapping)
-                ms.Position = 0
-                ClientLicenseChecker.Initialize(New BinaryReader(ms))
-            End Using
             ' The client loads the assemblies of its folder (here the parts beside the test) and runs their Startups.
             For Each file In Directory.GetFiles(Path.GetDirectoryName(GetType(FormWithControl).Assembly.Location), "*.dll")
                 If Path.GetFileName(file).StartsWith("xunit") OrElse file.EndsWith(".Tests.dll") Then Continue For
@@ -98,6 +96,12 @@ Friend Module FormWithControl
             Directory.CreateDirectory(p.TempPath)
             Configure(p.ConfigurationInfo.BusinessSolutionInfos, 17000, SolutionGuid, Row("Type", 0, "ManagingPortalGUID", "", "Name", "Test"))
         End If
+        ' The licence the login receives (no module of its own for the test's business object).
+        Using ms As New MemoryStream()
+            Call New LicenseInfo().Serialize(New BinaryWriter(ms), LicenseInfo.SerializationTag.ObjectMapping)
+            ms.Position = 0
+            ClientLicenseChecker.Initialize(New BinaryReader(ms))
+        End Using
         ' The portal's filter business objects (full and compact filter toolbar), known at login.
         LoggedInPortal.Known("e8402f4b-5e39-41cc-b8a0-2884ba79238e", 9001)
         LoggedInPortal.Known("4c006c20-01a8-4682-91ca-6785475781e4", 9002)

@@ -150,3 +150,32 @@ Public Class ChartTests
         Assert.False(serie.IsContains(50, 20, a.GetYAxis()))
     End Sub
 End Class
+
+Public Class ChartControlTests
+
+    ''' <summary>
+    ''' A chart in a form's layout, given a bar series as a business item configures it (016's
+    ''' Statistics): its rows come from the portal's database and the chart paints a bar a row,
+    ''' as high as its value (40 is four times 10).
+    ''' </summary>
+    <Fact>
+    Public Sub TheChartPaintsASeriesFromRows()
+        Dim item = FormWithControl.Show("ChartControl")
+        LoggedInPortal.Rows("FROM tTestSales", "Month,Amount", "Jan", 10D, "Feb", 40D)
+        Try
+            Dim chart = CType(item.Host.Control("Control1"), ChartControl)
+            Dim s = chart.CreateSeries("Sales", ChartRender.ChartType.Bar, "SELECT Month, Amount FROM tTestSales")
+            s.AddColumnCategoryAxis("Month", "Month")
+            s.AddColumnData("Amount", "Amount")
+            chart.RefreshChartData(False)
+            chart.Refresh()
+
+            Dim bmp As Bitmap = chart.GetChartAsBitmap()
+            Dim bar As Integer = Color.FromArgb(81, 121, 214).ToArgb()
+            Dim heights = Enumerable.Range(0, bmp.Width).Select(Function(x) Enumerable.Range(0, bmp.Height).Count(Function(y) bmp.GetPixel(x, y).ToArgb() = bar)).Where(Function(h) h > 0).ToList()
+            Assert.InRange(heights.Max() / heights.Min(), 3.8, 4.2)
+        Finally
+            item.Close()
+        End Try
+    End Sub
+End Class
