@@ -15,7 +15,7 @@ Friend Module FormWithControl
     Private Const SolutionGuid As String = "b7e5a0c2-0017-4e11-9d1f-5a2f0e7c1d00"
     Private m_Count As Integer
 
-    Private Function Row(ParamArray nameValues As Object()) As Table
+    Friend Function Row(ParamArray nameValues As Object()) As Table
         Dim t As New Table()
         For i = 0 To nameValues.Length - 1 Step 2
             t.Columns.Add(CStr(nameValues(i)), If(TypeOf nameValues(i + 1) Is Integer, DataTypeEnum.tInteger,
@@ -29,7 +29,7 @@ Friend Module FormWithControl
     End Function
 
     ''' <summary>A configuration record as the portal's configuration update sends it.</summary>
-    Private Sub Configure(infos As Object, id As Long, guid As String, values As Table, Optional files As Table = Nothing)
+    Friend Sub Configure(infos As Object, id As Long, guid As String, values As Table, Optional files As Table = Nothing)
         Dim ms As New MemoryStream()
         Dim bw As New BinaryWriter(ms)
         bw.Write(id) : bw.Write(guid) : bw.Write(1L)
@@ -78,22 +78,30 @@ Friend Module FormWithControl
         Return ms.ToArray()
     End Function
 
+    ''' <summary>
+    ''' What the client's start does after the login: a LoginItem as the start item, the assemblies of
+    ''' its folder (here the parts beside the test) loaded with their Startups run, the skin, the
+    ''' user's folders.
+    ''' </summary>
+    Friend Sub StartClient(p As Portal)
+        Dim app = p.Application
+        GetType(OblaTec.BW2Browser.Application).GetField("m_StartItem", Flags).SetValue(app, Activator.CreateInstance(GetType(BusinessObjects.LoginItem), Flags, Nothing, {app}, Nothing))
+        For Each file In Directory.GetFiles(Path.GetDirectoryName(GetType(FormWithControl).Assembly.Location), "*.dll")
+            If Path.GetFileName(file).StartsWith("xunit") OrElse file.EndsWith(".Tests.dll") Then Continue For
+            GetType(BusinessObjects.BusinessItems).GetMethod("ExtractFile", Flags).Invoke(app.BusinessItems(), {file, 2, StreamWriter.Null})
+            GetType(Forms.Controls).GetMethod("ExtractFile", Flags).Invoke(app.Controls, {file})
+        Next
+        OblaTec.BW2Browser.Skin.BW2Skin.Instance.InitComplete()
+        Directory.CreateDirectory(p.UserPath & "Streams")
+        Directory.CreateDirectory(p.TempPath)
+    End Sub
+
     ''' <summary>The new item, shown in its form; its host holds the control as "Control1".</summary>
     Friend Function Show(controlType As String) As BusinessObjects.BusinessItem
         Dim p = LoggedInPortal.Begin()
         Dim app = p.Application
         If app.StartItem Is Nothing Then
-            ' A login leaves a LoginItem as the start item.
-            GetType(OblaTec.BW2Browser.Application).GetField("m_StartItem", Flags).SetValue(app, Activator.CreateInstance(GetType(BusinessObjects.LoginItem), Flags, Nothing, {app}, Nothing))
-            ' The client loads the assemblies of its folder (here the parts beside the test) and runs their Startups.
-            For Each file In Directory.GetFiles(Path.GetDirectoryName(GetType(FormWithControl).Assembly.Location), "*.dll")
-                If Path.GetFileName(file).StartsWith("xunit") OrElse file.EndsWith(".Tests.dll") Then Continue For
-                GetType(BusinessObjects.BusinessItems).GetMethod("ExtractFile", Flags).Invoke(app.BusinessItems(), {file, 2, StreamWriter.Null})
-                GetType(Forms.Controls).GetMethod("ExtractFile", Flags).Invoke(app.Controls, {file})
-            Next
-            OblaTec.BW2Browser.Skin.BW2Skin.Instance.InitComplete()
-            Directory.CreateDirectory(p.UserPath & "Streams")
-            Directory.CreateDirectory(p.TempPath)
+            StartClient(p)
             Configure(p.ConfigurationInfo.BusinessSolutionInfos, 17000, SolutionGuid, Row("Type", 0, "ManagingPortalGUID", "", "Name", "Test"))
         End If
         ' The licence the login receives (no module of its own for the test's business object).
