@@ -6,7 +6,7 @@ Public Class TableTests
         Dim t As New Table()
         t.Columns.Add("Name", DataTypeEnum.tString)
         t.Columns.Add("Amount", DataTypeEnum.tLong)
-        For Each row In {("Charlie", 3L), ("alpha", 10L), ("Bravo", 2L), ("alphabet", 7L)}
+        For Each row As (String, Long) In {("Charlie", 3L), ("alpha", 10L), ("Bravo", 2L), ("alphabet", 7L)}
             t.Rows.Add(1)
             t.SetValue(t.RowCount - 1, "Name", row.Item1)
             t.SetValue(t.RowCount - 1, "Amount", row.Item2)
