@@ -128,7 +128,7 @@ namespace Nortavex.Business.eBilling
             // Line items are read with their tax rate so the summary can group totals per tax
             // code.
             text.Append("SELECT " + string.Join(", ", this.lineItemFields));
-            text.Append(" FROM [terpSalesDocumentsItems] INNER JOIN [terpTaxcodes] ON [Taxcode_ID] = [SalesDocumentItem_Taxcode_ID] ");
+            text.Append(" FROM [terpSalesDocumentsItems] INNET JOIN [terpTaxcodes] ON [Taxcode_ID] = [SalesDocumentItem_Taxcode_ID] ");
             text.Append("WHERE [SalesDocumentItem_SalesDocument_ID] = ");
             text.Append(InvoiceID);
             batchqueries[2] = text.ToString();
