@@ -13,7 +13,7 @@ Partial Public Class Portal
             Return Me.ConfigurationInfo.BusinessObjectInfos(ID).GUID
         End If
         If Me.Cache.IsCached(ID) Then
-            Return Me.Cache.GetCacheItem(ID).GUID
+            Return Me.Cache.GetItemGuid(ID)
         End If
         If Me.m_GUIDCache.ContainsKey(ID) Then
             Return CStr(Me.m_GUIDCache(ID))
@@ -41,7 +41,7 @@ Partial Public Class Portal
             Return Me.ConfigurationInfo.BusinessObjectInfos(ID).GUID
         End If
         If Me.Cache.IsCached(ID) Then
-            Return Me.Cache.GetCacheItem(ID).GUID
+            Return Me.Cache.GetItemGuid(ID)
         End If
         If Me.m_GUIDCache.ContainsKey(ID) Then
             Return CStr(Me.m_GUIDCache(ID))

@@ -39,6 +39,8 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			}
 			LoggedInPortal.Rows("FROM tbw2Items WHERE Item_Guid", "Item_ID, Item_BOID", 92L, 93L);
 			portal.Application.Interactive = false;
+			// The caches the login loads from the portal's data (hot keys, overrides, object group members).
+			typeof(Portal).GetMethod("LoadCacheBasedData", Any).Invoke(portal, null);
 			foreach (var part in parts)
 				typeof(BusinessItems).GetMethod("ExtractFile", Any).Invoke(portal.Application.BusinessItems(), new object[] { part.Assembly.Location, 2, null });
 			// The login's time zone conversion (none configured: dates are saved as they are).
@@ -65,6 +67,11 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 		/// </summary>
 		public static void BusinessObject(long id, string guid, string browserClass, string table, params (string Name, string SqlType, bool Required)[] properties)
 		{
+			Define(id, guid, browserClass, table, properties.Length > 2 ? properties[2].Name : "", properties);
+		}
+
+		private static void Define(long id, string guid, string browserClass, string table, string text, (string Name, string SqlType, bool Required)[] properties)
+		{
 			var t = new Table();
 			foreach (var c in new[] { "PropertyName", "Table", "SQLDatatype", "Default", "Min", "Max", "BrowseGUID", "ValidationRuleSQL", "UpdateParent", "Tag1", "Tag2", "Tag3", "Description", "Read", "Write" })
 				t.Columns.Add(c, DataTypeEnum.tString);
@@ -78,14 +85,35 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 				t.SetValue(r, "SQLDatatype", p.SqlType);
 				t.SetValue(r, "RequiresValue", p.Required);
 			}
-			var text = properties.Length > 2 ? properties[2].Name : "";
-			var format = text == "" ? "" : "[" + text + "]";
+			var format = text == "" || text.Contains(";") ? "" : "[" + text + "]";
 			Definition(Portal.CurrentInstance.ConfigurationInfo.BusinessObjectInfos, id, guid, new Dictionary<string, object>
 			{
 				["BusinessSolutionGUID"] = Solution, ["BrowserClass"] = browserClass, ["CacheDefaultFormatShort"] = format, ["CacheDefaultFormatMedium"] = format,
 				["CacheDefaultFormatLong"] = format, ["CachedProperties"] = text, ["CacheFilter"] = "", ["Code"] = table, ["CaptionKey"] = table, ["ItemTables"] = table, ["Type"] = (byte)1, ["LockMethod"] = (byte)1,
 			}, t);
 		}
+
+		/// <summary>A business object whose items the login's cache holds: their GUID and the given properties of its table.</summary>
+		public static void CachedObject(long id, string guid, string table, params string[] cached)
+		{
+			Define(id, guid, "", table, "Item_Guid;" + string.Join(";", cached), cached.Select(n => (n, "nvarchar", false)).ToArray());
+		}
+
+		/// <summary>A group of business objects; the objects defined after it with BusinessObject that it names are its members.</summary>
+		public static void Group(long id, string guid, string code, params string[] members)
+		{
+			foreach (var m in members)
+				Groups[m] = guid;
+			// The group is an item of the portal's object group object, as the login's item cache holds it.
+			var portal = Portal.CurrentInstance;
+			typeof(Portal).GetMethod("SetItemCache", Any).Invoke(portal, new object[] { id, portal.GetItemIDbyGUID("957f6f11-c47e-4237-aab4-8cf31318fd22"), guid });
+			Definition(Portal.CurrentInstance.ConfigurationInfo.BusinessObjectGroupInfos, id, guid, new Dictionary<string, object> { ["Code"] = code });
+		}
+
+		private static readonly Dictionary<string, string> Groups = new Dictionary<string, string>();
+
+		/// <summary>Form layouts of the business objects defined after they are given here, by object GUID.</summary>
+		public static readonly Dictionary<string, byte[]> Layouts = new Dictionary<string, byte[]>();
 
 		/// <summary>
 		/// A definition as the login's cache update reads it: the stream's tables (main values, then the
@@ -103,6 +131,20 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			second.Columns.Add("TableProperties", DataTypeEnum.tByteArray);
 			second.Rows.Add(1);
 			second.SetValue(0, "TableProperties", properties?.GetBytes());
+			if (Layouts.ContainsKey(guid))
+			{
+				second.Columns.Add("Layout", DataTypeEnum.tByteArray);
+				second.SetValue(0, "Layout", Layouts[guid]);
+			}
+			if (Groups.ContainsKey(guid))
+			{
+				var groups = new Table();
+				groups.Columns.Add("CG_GUID", DataTypeEnum.tString);
+				groups.Rows.Add(1);
+				groups.SetValue(0, "CG_GUID", Groups[guid]);
+				second.Columns.Add("TableContentGroups", DataTypeEnum.tByteArray);
+				second.SetValue(0, "TableContentGroups", groups.GetBytes());
+			}
 			var stream = new MemoryStream();
 			var bw = new BinaryWriter(stream);
 			foreach (var t in new[] { main, second, null, null, null, null })

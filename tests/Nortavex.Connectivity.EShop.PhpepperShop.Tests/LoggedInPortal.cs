@@ -77,7 +77,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			for (var i = 0; i < names.Length; i++)
 			{
 				var v = values.Length > i ? values[i] : null;
-				t.Columns.Add(names[i], v is long || v is int ? DataTypeEnum.tLong : v is decimal ? DataTypeEnum.tDecimal : v is byte[] ? DataTypeEnum.tByteArray : v is DateTime ? DataTypeEnum.tDate : DataTypeEnum.tString);
+				t.Columns.Add(names[i], v is long || v is int ? DataTypeEnum.tLong : v is decimal ? DataTypeEnum.tDecimal : v is byte[] ? DataTypeEnum.tByteArray : v is DateTime ? DataTypeEnum.tDate : v is bool ? DataTypeEnum.tBoolean : v is short ? DataTypeEnum.tShort : DataTypeEnum.tString);
 			}
 			for (var r = 0; r < values.Length / names.Length; r++)
 			{
