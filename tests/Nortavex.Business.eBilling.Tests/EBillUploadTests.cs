@@ -118,6 +118,19 @@ namespace Nortavex.Business.eBilling.Tests
 
                 var delivered = Assert.Single(server.SixPaynet.Delivered.Values);
                 Assert.Contains("<Pid>" + Receiver + "</Pid>", Encoding.UTF8.GetString(delivered));
+                Assert.Contains(LoggedInPortal.Statements, st => st.Contains("INSERT INTO [terpEBillServiceInvoices]"));
+
+                // The status listed back, as the e-bill invoices' status update asks for it (the connector item locked meanwhile); the factory writes it to the store.
+                ClientStart.BusinessObject(101L, "7b0c1e2a-0032-4e61-9a10-0000000000d5", "", "terpEBillServiceConnectors");
+                LoggedInPortal.Rows("FROM tbw2Items WHERE Item_ID=" + Connector, "Item_BOID", 101L);
+                GetInvoiceStatusesCompletedEventArgs listed = null;
+                service.GetInvoiceStatusesCompleted += (s, e) => listed = e;
+                service.GetInvoiceStatusesAsync(new[] { Invoice });
+                for (var until = DateTime.Now.AddSeconds(30); listed == null && DateTime.Now < until; Thread.Sleep(10))
+                    WinForms.Application.DoEvents();
+                Assert.Null(listed?.Error);
+                Assert.NotNull(listed.Result);
+                Assert.Contains(LoggedInPortal.Statements, st => st.Contains("UPDATE [terpEBillServiceInvoices]"));
             }
         }
 
