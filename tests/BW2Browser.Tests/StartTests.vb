@@ -103,7 +103,7 @@ Public Class StartTests
     ''' <summary>
     ''' The framework as the start sets it up (the Application from out/, interactive, a login that
     ''' could not reach the portal): the start item's message is shown on screen with no other form
-    ''' open.
+    ''' open, large enough for its text, and Return presses its OK button.
     ''' </summary>
     <Fact>
     Public Sub TheStartItemsMessageReachesTheUser()
@@ -111,13 +111,21 @@ Public Class StartTests
         Try
             app.Interactive = True
             Assert.NotEqual("", app.Login(PortalGuid, "administrator", ""))
-            Dim shown As New Thread(Sub() app.StartItem.MsgBox("Message of the start item", "StartItemMessage"))
+            Dim answer As OblaTec.BW2Browser.Forms.MessageBoxButton = OblaTec.BW2Browser.Forms.MessageBoxButton.Cancel
+            Dim shown As New Thread(Sub() answer = app.StartItem.MsgBox("Message of the start item", "StartItemMessage"))
             shown.SetApartmentState(ApartmentState.STA)
             shown.Start()
             Assert.True(WaitFor(Function() WindowShown("^StartItemMessage$"), 60), "the message was not shown")
             Dim box = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().Single(Function(f) f.Text = "StartItemMessage")
-            box.Invoke(Sub() box.Close())
-            Assert.True(shown.Join(60000), "the message did not close")
+            Try
+                Dim textWidth = System.Windows.Forms.TextRenderer.MeasureText("Message of the start item", box.Font).Width
+                Assert.True(box.ClientSize.Width > textWidth AndAlso box.ClientSize.Height > 3 * box.Font.Height, "the message is too small: " & box.ClientSize.ToString())
+                XDoTool("key Return")
+                Assert.True(shown.Join(60000), "the message did not close on Return")
+            Finally
+                If shown.IsAlive Then box.Invoke(Sub() box.Close())
+            End Try
+            Assert.Equal(OblaTec.BW2Browser.Forms.MessageBoxButton.OK, answer)
         Finally
             app.Close()
         End Try

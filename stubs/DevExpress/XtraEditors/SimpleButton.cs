@@ -9,6 +9,10 @@ namespace DevExpress.XtraEditors
         public SimpleButton()
         {
             ImageOptions = new SimpleButtonImageOptions(this);
+            // Mono's button theme keeps the caption 4 pixels inside each edge and leaves out a line
+            // that does not fit whole, so a 21 pixel high button showed none; DevExpress draws it
+            // inside its 2 pixel frame.
+            Padding = new Padding(0, -2, 0, -2);
         }
 
         public SimpleButtonImageOptions ImageOptions { get; }

@@ -137,6 +137,9 @@ namespace DevExpress.XtraLayout
         /// <summary>The height the item asks for when stacked in a group.</summary>
         internal abstract int PreferredHeight { get; }
 
+        /// <summary>The width the item needs at least (its caption and its control's MinimumSize).</summary>
+        internal virtual int PreferredWidth => 0;
+
         /// <summary>True when the item takes a share of the height left over in its group.</summary>
         internal abstract bool Stretches { get; }
 

@@ -74,6 +74,12 @@ namespace DevExpress.XtraLayout
             }
         }
 
+        /// <summary>The size the root group's items need, so that an auto-sized layout and its form hold them.</summary>
+        public override System.Drawing.Size GetPreferredSize(System.Drawing.Size proposedSize)
+        {
+            return new System.Drawing.Size(root.PreferredWidth, root.PreferredHeight) + Padding.Size;
+        }
+
         public bool AllowCustomization { get; set; } = true;
 
         public UserLookAndFeel LookAndFeel { get; } = new UserLookAndFeel();

@@ -139,6 +139,8 @@ namespace DevExpress.XtraLayout
             }
         }
 
+        internal override int PreferredWidth => Frame.Horizontal + items.Where(i => i.IsVisible).Select(i => i.PreferredWidth).DefaultIfEmpty(0).Max();
+
         /// <summary>Space taken by the frame and caption on each side.</summary>
         private Padding Frame
         {

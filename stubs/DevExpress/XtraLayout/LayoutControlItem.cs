@@ -101,6 +101,10 @@ namespace DevExpress.XtraLayout
             }
         }
 
+        internal override int PreferredWidth => 2 * Gap + (TextVisible ? CaptionWidth + Gap : 0) + (control?.MinimumSize.Width ?? 0);
+
+        private int CaptionWidth => textAlignMode == TextAlignModeItem.CustomSize ? textSize.Width : TextRenderer.MeasureText(Text ?? string.Empty, label.Font).Width + Gap;
+
         internal override void OnAppearanceChanged()
         {
             label.Text = Text;
@@ -115,9 +119,7 @@ namespace DevExpress.XtraLayout
             var inner = bounds.Height - 2 * Gap;
             if (TextVisible)
             {
-                var width = textAlignMode == TextAlignModeItem.CustomSize
-                    ? textSize.Width
-                    : Math.Min(TextRenderer.MeasureText(Text ?? string.Empty, label.Font).Width + Gap, bounds.Width / 2);
+                var width = textAlignMode == TextAlignModeItem.CustomSize ? textSize.Width : Math.Min(CaptionWidth, bounds.Width / 2);
                 var height = textAlignMode == TextAlignModeItem.CustomSize && textSize.Height > 0 ? textSize.Height : label.PreferredHeight;
                 label.SetBounds(x, bounds.Top + Gap + Math.Max(0, (Math.Min(inner, control?.Height ?? inner) - height) / 2), width, height);
                 x += width + Gap;
