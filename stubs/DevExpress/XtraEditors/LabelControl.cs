@@ -41,6 +41,16 @@ namespace DevExpress.XtraEditors
 
         private LabelAutoSizeMode autoSizeMode;
 
+        /// <summary>A vertically auto-sized label wraps its text again at its new width (e.g. once docked).</summary>
+        protected override void OnSizeChanged(System.EventArgs e)
+        {
+            base.OnSizeChanged(e);
+            if (autoSizeMode == LabelAutoSizeMode.Vertical)
+            {
+                Height = GetPreferredSize(new Size(Width, 0)).Height;
+            }
+        }
+
         protected virtual AppearanceObject CreateAppearance() => new AppearanceObject();
 
         public bool AllowHtmlString
