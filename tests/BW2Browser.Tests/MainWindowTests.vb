@@ -40,6 +40,8 @@ Public Class MainWindowTests
     Public Sub TheStartItemsFormIsTheMainWindow()
         Dim p = LoggedInPortal.Begin()
         Dim app = p.Application
+        ' Interactive, as the start makes it (batch mode refuses the main window's close).
+        app.Interactive = True
         ' The licence the login receives (no module of its own for the explorer).
         Using ms As New MemoryStream()
             Call New OblaTec.BW2Global.LicenseInfo().Serialize(New BinaryWriter(ms), OblaTec.BW2Global.LicenseInfo.SerializationTag.ObjectMapping)
@@ -65,8 +67,11 @@ Public Class MainWindowTests
             Assert.True(form.Visible)
             ' The explorer's status bar (its connection traffic) is on that form.
             Assert.Equal("0KB/0KB", app.StartItem.Host.StatusBar("CommInfo").CurrentCaption)
-        Finally
+            ' Closing the main window closes its form, which ends the start's Application.Run.
             form.Close()
+            Assert.True(form.IsDisposed, "the main window did not close")
+        Finally
+            If Not form.IsDisposed Then form.Dispose()
         End Try
     End Sub
 End Class

@@ -114,6 +114,8 @@ Public Class StartTests
             Dim answer As OblaTec.BW2Browser.Forms.MessageBoxButton = OblaTec.BW2Browser.Forms.MessageBoxButton.Cancel
             Dim shown As New Thread(Sub() answer = app.StartItem.MsgBox("Message of the start item", "StartItemMessage"))
             shown.SetApartmentState(ApartmentState.STA)
+            ' A message that never closes must not keep the runner alive.
+            shown.IsBackground = True
             shown.Start()
             Assert.True(WaitFor(Function() WindowShown("^StartItemMessage$"), 60), "the message was not shown")
             Dim box = System.Windows.Forms.Application.OpenForms.Cast(Of System.Windows.Forms.Form)().Single(Function(f) f.Text = "StartItemMessage")
