@@ -56,6 +56,9 @@ Public Class ClientLicenseCheckerTests
         End Sub
     End Class
 
+    ' The application the other tests of the run made (LoggedInPortal), current again after each test.
+    Private ReadOnly m_Previous As Application = Application.CurrentInstance
+
     Public Sub New()
         Dim app = CType(FormatterServices.GetUninitializedObject(GetType(Application)), Application)
         Dim portal = CType(FormatterServices.GetUninitializedObject(GetType(Portal)), Portal)
@@ -84,7 +87,7 @@ Public Class ClientLicenseCheckerTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         ClientLicenseChecker.DisposeInstance()
-        SetField(GetType(Application), Nothing, "ms_Instance", Nothing)
+        SetField(GetType(Application), Nothing, "ms_Instance", m_Previous)
     End Sub
 
     <Fact>
