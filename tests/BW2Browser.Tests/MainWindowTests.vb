@@ -14,28 +14,6 @@ Public Class MainWindowTests
     Private Const ExplorerGuid As String = "b7e5a0c2-0016-4e11-9d1f-5a2f0e7c1d16"
     Private Const SolutionGuid As String = "b7e5a0c2-0016-4e11-9d1f-5a2f0e7c1d00"
 
-    ''' <summary>
-    ''' A form layout as the layout designer stores it (version 19): sizable, with tool bar, menu and
-    ''' status bar, no containers.
-    ''' </summary>
-    Private Shared Function Layout() As Byte()
-        Dim ms As New MemoryStream()
-        Dim bw As New BinaryWriter(ms)
-        bw.Write(19) : bw.Write(0)
-        For Each b In {True, True, False, True, True, True, True, True, False}
-            bw.Write(b)
-        Next
-        bw.Write(CByte(0)) : bw.Write("")
-        For Each n In {800, 600, 400, 300}
-            bw.Write(n)
-        Next
-        bw.Write("") : bw.Write("") : bw.Write("")
-        For i = 1 To 6
-            bw.Write(False)
-        Next
-        Return ms.ToArray()
-    End Function
-
     <Fact>
     Public Sub TheStartItemsFormIsTheMainWindow()
         Dim p = LoggedInPortal.Begin()
@@ -53,7 +31,7 @@ Public Class MainWindowTests
         Configure(p.ConfigurationInfo.BusinessObjectInfos, ExplorerBoid, ExplorerGuid,
                   Row("BusinessSolutionGUID", SolutionGuid, "BrowserClass", "OblaTec.BusinessSuite.KnowledgeDesktop.Explorer", "CacheDefaultFormatShort", "",
                       "CacheDefaultFormatMedium", "", "CacheDefaultFormatLong", "", "CachedProperties", "", "CacheFilter", "", "Code", "Explorer", "ItemTables", ""),
-                  Row("Layout", Layout()))
+                  Row("Layout", Layout(Nothing)))
         ' The portal's start item is an item of the explorer's business object.
         LoggedInPortal.Rows("tbw2Items_1 ON tbw2Items.Item_BOID", "Item_Guid,Item_ID", ExplorerGuid, ExplorerBoid)
         LoggedInPortal.Rows("FROM tbw2Items WHERE Item_ID = " & ExplorerBoid, "Item_ID,Item_BOID,Item_Guid", ExplorerBoid, ExplorerBoid, "{00000000-0000-0000-0000-000000000016}")

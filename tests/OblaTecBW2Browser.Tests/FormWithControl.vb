@@ -43,13 +43,14 @@ Friend Module FormWithControl
     End Sub
 
     ''' <summary>
-    ''' A form layout (version 19, one container) whose container holds one control named
-    ''' "Control1" of the type, 600 x 400 (the control in its oldest stream version).
+    ''' A form layout as the layout designer stores it (version 19: sizable, with tool bar, menu and
+    ''' status bar): with a control type, one container holding one control named "Control1" of
+    ''' the type, 600 x 400 (the control in its oldest stream version); with Nothing, no containers.
     ''' </summary>
-    Private Function Layout(controlType As String) As Byte()
+    Friend Function Layout(controlType As String) As Byte()
         Dim ms As New MemoryStream()
         Dim bw As New BinaryWriter(ms)
-        bw.Write(19) : bw.Write(1)
+        bw.Write(19) : bw.Write(If(controlType Is Nothing, 0, 1))
         For Each b In {True, True, False, True, True, True, True, True, False}
             bw.Write(b)
         Next
@@ -59,19 +60,21 @@ Friend Module FormWithControl
         Next
         bw.Write("") : bw.Write("") : bw.Write("")
         bw.Write(False)
-        ' The container (version 4: in the platform and the web, no pattern), its page (version 3:
-        ' no caption, no roles) with one control: its type, then the control's own stream.
-        bw.Write(4) : bw.Write(True) : bw.Write(True) : bw.Write(False)
-        bw.Write(3) : bw.Write("") : bw.Write(CByte(0)) : bw.Write(0)
-        bw.Write(1) : bw.Write(controlType)
-        bw.Write(0) : bw.Write(0) : bw.Write("Control1") : bw.Write(True)
-        For i = 1 To 4 : bw.Write(False) : Next
-        For i = 1 To 4 : bw.Write(0) : Next
-        For i = 1 To 4 : bw.Write(False) : Next
-        For i = 1 To 4 : bw.Write(0.0) : Next
-        For Each n In {0, 0, 600, 400, 0}
-            bw.Write(n)
-        Next
+        If controlType IsNot Nothing Then
+            ' The container (version 4: in the platform and the web, no pattern), its page (version 3:
+            ' no caption, no roles) with one control: its type, then the control's own stream.
+            bw.Write(4) : bw.Write(True) : bw.Write(True) : bw.Write(False)
+            bw.Write(3) : bw.Write("") : bw.Write(CByte(0)) : bw.Write(0)
+            bw.Write(1) : bw.Write(controlType)
+            bw.Write(0) : bw.Write(0) : bw.Write("Control1") : bw.Write(True)
+            For i = 1 To 4 : bw.Write(False) : Next
+            For i = 1 To 4 : bw.Write(0) : Next
+            For i = 1 To 4 : bw.Write(False) : Next
+            For i = 1 To 4 : bw.Write(0.0) : Next
+            For Each n In {0, 0, 600, 400, 0}
+                bw.Write(n)
+            Next
+        End If
         For i = 1 To 5
             bw.Write(False)
         Next
