@@ -22,7 +22,14 @@ namespace DevExpress.Utils
 
         public Color ForeColor { get; set; }
 
-        public Font Font { get; set; }
+        private Font font;
+
+        /// <summary>The font set on this appearance, or <see cref="DefaultFont"/> while none is set.</summary>
+        public Font Font
+        {
+            get { return font ?? DefaultFont; }
+            set { font = value; }
+        }
 
         public TextOptions TextOptions { get; } = new TextOptions();
 
