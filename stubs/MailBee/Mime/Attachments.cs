@@ -72,7 +72,7 @@ namespace MailBee.Mime
         {
             using (var stream = new MemoryStream())
             {
-                if (this.Entity is MessagePart part) part.Message.WriteTo(stream);
+                if (this.Entity is MessagePart part) part.Message.WriteTo(new FormatOptions { NewLineFormat = NewLineFormat.Dos }, stream);
                 else ((MimePart)this.Entity).Content?.DecodeTo(stream);
                 return stream.ToArray();
             }

@@ -220,7 +220,8 @@ namespace MailBee.Mime
             var message = this.ToMime();
             using (var stream = new MemoryStream())
             {
-                message.WriteTo(stream);
+                // MIME's line end is CRLF on every platform (MimeKit's default follows the platform's).
+                message.WriteTo(new FormatOptions { NewLineFormat = NewLineFormat.Dos }, stream);
                 return stream.ToArray();
             }
         }
