@@ -29,15 +29,16 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			"<RECHNUNGSBETRAG>{1}</RECHNUNGSBETRAG><WAEHRUNG_RUNDUNGSFAKTOR>{2}</WAEHRUNG_RUNDUNGSFAKTOR><ARTIKELLISTE/></BESTELLUNG>";
 
 		/// <summary>The shop: files in its exchange folder; a data request writes the answer file.</summary>
-		private sealed class Shop : IShopFileClient, IShopCommandClient
+		internal sealed class Shop : IShopFileClient, IShopCommandClient
 		{
 			public readonly Dictionary<string, byte[]> Files = new Dictionary<string, byte[]>();
+			public readonly Dictionary<string, byte[]> Uploaded = new Dictionary<string, byte[]>();
 			public readonly List<string> Requests = new List<string>();
 			public string OrdersFile;
 			public string CustomersFile;
 
 			public void Connect(string url, string user, SecureString securePassword) { }
-			public void UploadFile(string path, byte[] data) => Files[path] = data;
+			public void UploadFile(string path, byte[] data) => Files[path] = Uploaded[path] = data;
 			public bool CheckFileExists(string path) => Files.ContainsKey(path);
 			public void DownloadFile(string path, Stream stream) => stream.Write(Files[path], 0, Files[path].Length);
 			public void DeleteFile(string path) => Files.Remove(path);
@@ -51,6 +52,9 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 					Files["shop/Admin/caller/cli_datenaustausch/get_bestellungen_out.xml"] = Encoding.UTF8.GetBytes(OrdersFile);
 				if (url.Contains("do=get_kunden"))
 					Files["shop/Admin/caller/cli_datenaustausch/get_kunden_out.csv"] = Encoding.UTF8.GetBytes(CustomersFile);
+				// A data file sent (set_...) is taken in: the shop answers with its file of the rows done.
+				if (url.Contains("do=set_"))
+					Files["shop/Admin/caller/cli_datenaustausch/" + url.Split('=')[1].TrimEnd('&') + "_ok.csv"] = new byte[0];
 			}
 		}
 
@@ -215,7 +219,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 		}
 
 		/// <summary>The shop of the connector, as a registered custom client of the shop's files and commands.</summary>
-		private sealed class ShopClient : ICustomShopFileClient, ICustomShopCommandClient
+		internal sealed class ShopClient : ICustomShopFileClient, ICustomShopCommandClient
 		{
 			public static readonly Shop Shop = new Shop();
 			public void Connect(string url, string user, SecureString securePassword) => Shop.Connect(url, user, securePassword);
@@ -228,15 +232,19 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			public void Dispose() { }
 		}
 
-		[Fact]
-		public void A_connector_initializes_with_the_default_mappings_and_imports_a_customer()
+		/// <summary>
+		/// The client started behind the login with the 031 part: the accounts and the connector users as the portal defines them,
+		/// CHF as the base currency, the shop as the registered client of its files and commands, the connector's two users.
+		/// </summary>
+		internal static OblaTec.BW2Browser.Portal Start()
 		{
 			var accountFields = new[] { "Account_ID", "Account_BOID", "Account_LastName", "Account_InterfaceKey1", "Account_IsIndividualAccount", "Account_FirstName",
 				"Account_Street", "Account_HouseNumber", "Account_AddressLine1", "Account_PostalCode", "Account_City", "Account_Phone1", "Account_Email1" };
 			var userFields = new[] { "ExternalConnectorUser_ID", "ExternalConnectorUser_BOID", "ExternalConnectorUser_Username", "ExternalConnectorUser_CustomBit01",
 				"ExternalConnectorUser_PasswordEncrypted", "ExternalConnectorUser_PasswordSalt" };
-			ClientStart.Run(new[] { "tbw2Items.Item_ID", "tbw2Items.Item_BOID", "tbw2Items.Item_Guid", "terpAccountsContacts.AccountContact_InterfaceKey1",
-				"terpSalesDocuments.SalesDocument_InterfaceKey1" }.Concat(accountFields.Select(f => "terpAccounts." + f)).Concat(userFields.Select(f => "terpExternalConnectorsUsers." + f)).ToArray(),
+			var portal = ClientStart.Run(new[] { "tbw2Items.Item_ID", "tbw2Items.Item_BOID", "tbw2Items.Item_Guid", "terpAccountsContacts.AccountContact_InterfaceKey1",
+				"terpSalesDocuments.SalesDocument_InterfaceKey1", "terpExternalConnectors.ExternalConnector_ID", "terpExternalConnectors.ExternalConnector_BOID",
+				"terpExternalConnectors.ExternalConnector_ConfigXML" }.Concat(accountFields.Select(f => "terpAccounts." + f)).Concat(userFields.Select(f => "terpExternalConnectorsUsers." + f)).ToArray(),
 				LicenseState.Unknown, typeof(OblaTec.BW2Browser.BusinessObjects.BusinessItem), typeof(Nortavex.BW2Client.Extensions.Services.BusinessItemTextService),
 				typeof(CurrencyCalculator), typeof(OblaTec.BusinessSuite.Accounts.Account), typeof(MatchFinder), typeof(EShopImport));
 			ClientStart.BusinessObject(91L, Constants.Accounts.Objects.Account.Guid, "", "terpAccounts",
@@ -247,18 +255,30 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			ContainerFactory.RegisterInstance<ICurrencyCalculator>(c => CurrencyCalculator.CreateTestInstance(new Currencies()));
 			ContainerFactory.RegisterInstance<ICustomShopFileClient>(c => new ShopClient());
 			ContainerFactory.RegisterInstance<ICustomShopCommandClient>(c => new ShopClient());
-			// Connector 3 of shop 5, active, with its file and command users; its own mapping XML is empty.
-			LoggedInPortal.Rows("SELECT EShopConnector_ID FROM terpExternalConnectors", "EShopConnector_ID", 3L);
-			LoggedInPortal.Rows("SELECT * FROM terpExternalConnectors", "ExternalConnector_ID, EShopConnector_Shop_ID, ExternalConnector_URL01, ExternalConnector_URL02, Shop_Company_ID, " +
-				"Shop_CompanySite_ID, Shop_SalesDocument_BusinessObject_ID, Shop_ShippingCosts_Product_ID, Shop_MinOrderSurcharges_Product_ID, Shop_CollectOnDeliveryFee_Product_ID, " +
-				"EShopConnector_ProductCategory_Identifier_Dimension_ID, ExternalConnector_ParamsXML, ExternalConnector_ConfigXML",
-				3L, 5L, "127.0.0.1", "http://127.0.0.1/shop/", 1L, 0L, 21L, 0L, 0L, 0L, 0L, "", "<Connector><Mappings/></Connector>");
 			LoggedInPortal.Rows("WHERE ExternalConnectorUser_Active = 1", "ExternalConnectorUser_ID, ExternalConnectorUser_BOID", 41L, 97L, 42L, 97L);
 			foreach (var (id, ftp, name) in new[] { (41L, true, "ftpuser"), (42L, false, "shopuser") })
 			{
 				LoggedInPortal.Rows("FROM tbw2Items WHERE Item_ID = " + id, "Item_ID, Item_BOID, Item_Guid", id, 97L, Guid.NewGuid().ToString());
 				LoggedInPortal.Rows("WHERE ExternalConnectorUser_ID = " + id, string.Join(", ", userFields), id, 97L, name, ftp, "", 0L);
 			}
+			return portal;
+		}
+
+		/// <summary>Connector 3 of shop 5, active, below the product category root 69, with its own mapping XML.</summary>
+		internal static void Connector(string configXml)
+		{
+			LoggedInPortal.Rows("SELECT EShopConnector_ID FROM terpExternalConnectors", "EShopConnector_ID", 3L);
+			LoggedInPortal.Rows("SELECT * FROM terpExternalConnectors", "ExternalConnector_ID, EShopConnector_Shop_ID, ExternalConnector_URL01, ExternalConnector_URL02, Shop_Company_ID, " +
+				"Shop_CompanySite_ID, Shop_SalesDocument_BusinessObject_ID, Shop_ShippingCosts_Product_ID, Shop_MinOrderSurcharges_Product_ID, Shop_CollectOnDeliveryFee_Product_ID, " +
+				"EShopConnector_ProductCategory_Identifier_Dimension_ID, ExternalConnector_ParamsXML, ExternalConnector_ConfigXML",
+				3L, 5L, "127.0.0.1", "http://127.0.0.1/shop/", 1L, 0L, 21L, 0L, 0L, 0L, 69L, "", configXml);
+		}
+
+		[Fact]
+		public void A_connector_initializes_with_the_default_mappings_and_imports_a_customer()
+		{
+			Start();
+			Connector("<Connector><Mappings/></Connector>");
 			LoggedInPortal.Rows("FROM terpShopDataExchange", "ShopDataExchange_ID, ShopDataExchange_State, ShopDataExchange_EShopConnector_ID, ShopDataExchange_ObjectType, ShopDataExchange_Data, " +
 				"ShopDataExchange_DataExchangeDate, ShopDataExchange_OriginalDataDate", 7L, 0L, 3L, 0L, new byte[0], DateTime.Today, DateTime.Today);
 			ShopClient.Shop.CustomersFile = "Kunden_Nr;Firma;Nachname;Vorname;Strasse;PLZ;Ort;Telefon;E-Mail\n17;;Meier;Anna;Gasse 1;3000;Bern;031 123;anna@example.org\n";
@@ -270,6 +290,23 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 			// The default mapping's fields of the customer, the shop key with its prefix.
 			Assert.Contains(LoggedInPortal.Statements, s => s.StartsWith("SQL INSERT INTO terpAccounts ( Account_ID, Account_BOID, Account_LastName, Account_InterfaceKey1,") &&
 				s.EndsWith("@1='Meier' @2='PepperEShop_17' @3='Anna' @4='Gasse 1' @5='3000' @6='Bern' @7='031 123' @8='anna@example.org'"));
+		}
+
+		[Fact]
+		public void A_new_connector_created_through_the_portal_loads_with_the_configuration_it_was_created_with()
+		{
+			var portal = Start();
+			// The connectors' business object, whose items are of the 031 connector class.
+			ClientStart.BusinessObject(30L, "a73a2d87-61ff-4886-a785-3a0fbb248ebd", "Nortavex.Connectivity.EShop.PhpepperShop.EShopConnector", "terpExternalConnectors",
+				("ExternalConnector_ID", "bigint", false), ("ExternalConnector_BOID", "int", false), ("ExternalConnector_ConfigXML", "nvarchar", false));
+
+			var created = portal.CreateItem("a73a2d87-61ff-4886-a785-3a0fbb248ebd");
+			// The connector as saved with its configuration, loaded by the import over the default mappings.
+			Connector((string)created.Properties["ExternalConnector_ConfigXML"].Value);
+			ContainerFactory.GetItem<IEShopImport>().Initialize();
+
+			Assert.Equal("Nortavex.Connectivity.EShop.PhpepperShop.EShopConnector", created.GetType().FullName);
+			Assert.Contains(LoggedInPortal.Statements, s => s.Contains("AND ExternalConnector_ID = 3"));
 		}
 
 		private sealed class CustomImport : EShopsImport, ICustomEShopImport

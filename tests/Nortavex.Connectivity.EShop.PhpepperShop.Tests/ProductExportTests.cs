@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Text;
 using System.Xml.Linq;
 using Nortavex.Connectivity.EShop.PhpepperShop.Mapping;
+using OblaTec.BusinessSuite;
 using OblaTec.BW2Browser.Tools;
 using OblaTec.BW2Global;
 using Xunit;
@@ -89,6 +90,30 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 		{
 			var error = Assert.Throws<ArgumentException>(() => Mapping("shopSpecialOfferStart", "Von"));
 			Assert.Equal("ExportPrice configuration element requires [OutArgument] element with name [shopPrice]", error.Message);
+		}
+
+		[Fact]
+		public void The_product_export_with_the_default_mappings_sends_the_price_of_a_product_without_an_offer()
+		{
+			EShopImportTests.Start();
+			EShopImportTests.Connector("<Connector><Mappings/></Connector>");
+			// Product A1 of the shop (its own variant), active, in the shop's category Tools, at CHF 24.25 with no special offer.
+			LoggedInPortal.Rows("SELECT * FROM tProducts", "Product_ID, ProductVariant_ID, ProductVariant_Product_ID, Product_Code, ProductVariant_Code, Caption_Caption, Description_Description, " +
+				"Product_Active, ProductVariant_Active, ProductVariant_WarehouseManaged, ProductVariantShop_ActiveFrom, ProductVariantShop_ActiveUntil",
+				50L, 50L, 0L, "A1", "A1", "Hammer", "", true, true, false, default(DateTime), default(DateTime));
+			LoggedInPortal.Rows("FROM tPrunedTree", "TreeLevel, AssignmentCount, Dimension_ID, Dimension_Code", 0L, 1L, 70L, "Tools");
+			LoggedInPortal.Rows("SELECT ItemAdditionalRelation_Item_ID AS ProductVariant_ID", "ProductVariant_ID, Product_ID, Dimension_Code", 50L, 50L, "Tools");
+			// Its sales price (the discount and debtor price queries, not read by the product file, get the same row).
+			LoggedInPortal.Rows("FROM terpDiscounts", "Discount_BOID, Discount_Currency_ID, Discount_ProductVariant_ID, Discount_Quantity, Discount_Discount01, Discount_ValidFrom, Discount_ValidUntil",
+				Nortavex.Business.Constants.Products.Objects.ProductSalesPrice.Id, 1L, 50L, 0m, 24.25m, default(DateTime), default(DateTime));
+
+			var export = ContainerFactory.GetItem<IEShopExport>();
+			export.Initialize();
+			export.ExportProducts();
+
+			// The product file sent to the shop: its header, then the product's line.
+			var lines = Encoding.UTF8.GetString(EShopImportTests.ShopClient.Shop.Uploaded["shop/Admin/caller/cli_datenaustausch/set_artikel_inp.csv"]).Split('\n');
+			Assert.Equal("\"24.25\"", lines[1].Split(';')[Array.IndexOf(lines[0].Split(';'), "\"Preis\"")]);
 		}
 	}
 }
