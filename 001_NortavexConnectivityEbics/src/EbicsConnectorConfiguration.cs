@@ -228,10 +228,10 @@ namespace Nortavex.Connectivity.Ebics
             AppendChildNode(xmlDoc, rootNode, "SecurityFile", Convert.ToBase64String(SecurityFile));
             AppendChildNode(xmlDoc, rootNode, "SecurityMediumId", securityMediumId);
             // Kept in the same format that the XML constructor parses with ParseExact.
-            AppendChildNode(xmlDoc, rootNode, "IniTimestamp", IniTimestamp.ToString("yyyy-MM-dd HH:mm:ss"));
-            AppendChildNode(xmlDoc, rootNode, "HiaTimestamp", HiaTimestamp.ToString("yyyy-MM-dd HH:mm:ss"));
+            AppendChildNode(xmlDoc, rootNode, "IniTimestamp", IniTimestamp.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
+            AppendChildNode(xmlDoc, rootNode, "HiaTimestamp", HiaTimestamp.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
             // Writes midnight of the start date, matching the .Date truncation done on load.
-            AppendChildNode(xmlDoc, rootNode, "PaymentOrderStartDate", PaymentOrderStartDate.Date.ToString("yyyy-MM-dd HH:mm:ss"));
+            AppendChildNode(xmlDoc, rootNode, "PaymentOrderStartDate", PaymentOrderStartDate.Date.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture));
             AppendChildNode(xmlDoc, rootNode, "BankName", BankName);
 
             // Mappings trag
