@@ -63,9 +63,9 @@ namespace Nortavex.Connectivity.Ebics
         {
             if (State != EbicsSecurityMediumState.Authenticated)
                 throw new InvalidOperationException("This security medium instance is not in the Authenticated state.");
-            // The key object is disposed after one decryption, and the false argument selects
+            // The cached key object is kept for later operations, and the false argument selects
             // PKCS#1 v1.5 padding rather than OAEP.
-            using (RSACryptoServiceProvider privateKey = (RSACryptoServiceProvider)certificate.PrivateKey)
+            RSACryptoServiceProvider privateKey = RSA;
             {
                 return privateKey.Decrypt(vbCrypt, false);
             }
@@ -124,11 +124,12 @@ namespace Nortavex.Connectivity.Ebics
 
         public bool Select(string sSecurityMediaID)
         {
-            // The issuer search runs first; the subject search by medium ID is used only when no
-            // certificate from that issuer is found, and the first match is always taken.
+            // Certificates from that issuer whose subject matches the medium ID are searched first;
+            // the subject search alone is used only when none is found, and the first match is taken.
             X509Store store = new X509Store(StoreLocation.CurrentUser);
             store.Open(OpenFlags.ReadOnly);
-            var certs = store.Certificates.Find(X509FindType.FindByIssuerName, "SuperVerisignRootCA", false);
+            var certs = store.Certificates.Find(X509FindType.FindByIssuerName, "SuperVerisignRootCA", false)
+                .Find(X509FindType.FindBySubjectName, sSecurityMediaID, false);
             if (certs.Count == 0)
                 certs = store.Certificates.Find(X509FindType.FindBySubjectName, sSecurityMediaID, false);
             store.Close();
@@ -190,9 +191,9 @@ namespace Nortavex.Connectivity.Ebics
 
             using (var shaM = new SHA256Managed())
             {
-                // The value returned is SignData over vbHash, which hashes its input again, so the
-                // padded block built above does not affect the result.
-                return RSA.SignData(vbHash, shaM);
+                // The value returned is SignHash over vbHash with the SHA-256 identifier, which
+                // applies the same PKCS#1 v1.5 padding as the block built above.
+                return RSA.SignHash(vbHash, CryptoConfig.MapNameToOID("SHA256"));
             }
         }
 
