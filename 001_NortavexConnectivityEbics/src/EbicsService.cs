@@ -268,14 +268,14 @@ namespace Nortavex.Connectivity.Ebics
         }
 
         /// <summary>
-        /// The timestamp comes from a transport that is never used for the send, so it is not the
-        /// time of the bank key download.
+        /// The timestamp comes from the transport used for the send, so it is the time of the bank
+        /// key download.
         /// </summary>
         public UploadHpbOrderResponse UploadHpbOrder()
         {
             var transport = new PrimeEbicsTransport();
 
-            var order = ebicsContact.DownloadBankKeys(ebicsSecurityMedium, new EbicsTransport());
+            var order = ebicsContact.DownloadBankKeys(ebicsSecurityMedium, transport);
             var result = GetConfigurationChangeResponse(order, transport.RequestTimestamp, "HPB");
 
             // Even a successful HPB order is rejected unless both bank keys came back.
@@ -455,8 +455,8 @@ namespace Nortavex.Connectivity.Ebics
 
             var fullName = Path.Combine(temporaryFilesDirectoryPath, securityMediumId);
             File.WriteAllBytes(fullName, connector.SecurityFile);
-            // On any failure the medium is released before throwing, since the caller never gets a
-            // reference to release it.
+            // On any failure the medium is released and the key file removed before throwing, since
+            // the caller never gets a reference to release it.
             if (!secMedium.Select(fullName))
             {
                 var errMsg = "Sicherheitsmedium nicht gefunden: " +
@@ -464,6 +464,7 @@ namespace Nortavex.Connectivity.Ebics
                                  secMedium.LastError);
                 ts.TraceEvent(TraceEventType.Error, 1, errMsg);
                 secMedium.Release();
+                File.Delete(fullName);
                 throw new Exception("EbicsInvalidSecurityMedium");
             }
 
@@ -474,6 +475,7 @@ namespace Nortavex.Connectivity.Ebics
                                    securityMediumId, secMedium.LastError);
                 ts.TraceEvent(TraceEventType.Error, 1, errorMsg);
                 secMedium.Release();
+                File.Delete(fullName);
                 throw new EbicsException(false, "InvalidPassword");
             }
 
