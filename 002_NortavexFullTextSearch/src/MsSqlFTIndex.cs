@@ -50,6 +50,10 @@ namespace Nortavex.FullTextSearch
 			  // The user text is translated before the template is loaded, so an empty or
 			  // all-wildcard query still yields "0=1" and the search finds no rows.
 			  string strFTQuery = this.TranslateSearchQuery(query);
+			  if ("0=1".Equals(strFTQuery))
+			  {
+					return strFTQuery;
+			  }
 
 			  string ftSQL = this.DatabaseHelper.LoadFTQueryTemplate(boid);
 			  ftSQL = this.ReplaceLanguageInQueryTemplate(ftSQL);
@@ -558,9 +562,9 @@ namespace Nortavex.FullTextSearch
 						 }
 						 catch (Exception) // drop partially added indexes if any
 						 {
-							  // If a create fails, the stored record is removed and the exception
-							  // is rethrown to the outer handler.
-							  this.DatabaseHelper.DeleteCurrentIndexedFTDefinition(id);
+							  // If a create fails, the stored record of the objects is kept for the
+							  // next drop and the exception is rethrown to the outer handler.
+							  this.DatabaseHelper.SaveCurrentIndexedFTDefinition(id, string.Empty, existingIndexesToSave);
 							  throw;
 						 }
 
