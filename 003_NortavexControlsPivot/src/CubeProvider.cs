@@ -102,7 +102,9 @@ namespace Nortavex.Controls.Pivot {
 					_lastCubeName = cubeName;
 				}
 				// Replace swaps every occurrence of the token, not just the first.
-				sqlStatement = sqlStatement.Replace(cubeName, GetDataTableSqlStatement());
+				if (_cube != null) {
+					sqlStatement = sqlStatement.Replace(cubeName, GetDataTableSqlStatement());
+				}
 			}
 			return sqlStatement;
 		}
