@@ -46,9 +46,9 @@ namespace Nortavex.Controls.Pivot.Helpers
             var whereInjection = string.Empty;
             if (whereValues != null)
             {
-                // Null values are skipped, so a key with a null value adds no condition at all
-                // rather than comparing against NULL. Keys go into the SQL unescaped.
-                var clauses = whereValues.Where(x => x.Value != null).Select(whereValue => whereValue.Key + " = " + ToSqlLiteral(whereValue.Value)).ToList();
+                // A key with a null value is compared with IS NULL so only the null group is
+                // returned. Keys go into the SQL unescaped.
+                var clauses = whereValues.Select(whereValue => whereValue.Value == null || whereValue.Value == DBNull.Value ? whereValue.Key + " IS NULL" : whereValue.Key + " = " + ToSqlLiteral(whereValue.Value)).ToList();
                 whereInjection = string.Join(" AND ", clauses);
             }
 
@@ -207,8 +207,9 @@ namespace Nortavex.Controls.Pivot.Helpers
             }
             else if (setting.Formula == Formula.AGGREGATION_IN_QUERY)
             {
-                // The field already holds an aggregate expression, so it is used as it stands.
-                return setting.Name;
+                // The field already holds an aggregate expression, so it is used as written,
+                // without the doubled quotes that the alias needs.
+                return setting.Name.Replace("''", "'");
             }
             else
             {
