@@ -70,10 +70,11 @@ namespace Nortavex.Controls.Pivot.Helpers
             };
 
             // Union removes only pairs that are exactly equal. If the same FieldName appears with
-            // a different caption, ToDictionary throws.
+            // a different caption, the first caption (the dimension's) is used.
             var headerTexts = dimensions.Where(x => x.Visible).Select(x => new { x.FieldName, x.Caption })
                 .Union(measures.Where(x => x.Visible).Select(x => new { FieldName = x.Name, x.Caption }))
-                .ToDictionary(x => x.FieldName, x => x.Caption);
+                .GroupBy(x => x.FieldName)
+                .ToDictionary(g => g.Key, g => g.First().Caption);
 
             foreach (DataGridViewColumn column in dataGridView.Columns)
             {
