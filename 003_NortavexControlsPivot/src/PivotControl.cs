@@ -442,13 +442,15 @@ namespace Nortavex.Controls.Pivot
             }
 
             var menuItem = _toolBar[OLAD_REFRESH_CAPTION_MENU_KEY];
-            if (menuItem.CurrentCaption != lastRefreshCaptionKey)
+            var cubeLastRefreshCaption = GetCaptionByKey(lastRefreshCaptionKey);
+            if (menuItem.CurrentCaption != cubeLastRefreshCaption)
             {
-                menuItem.CurrentCaption = lastRefreshCaptionKey;
+                menuItem.SetCaptionKey(lastRefreshCaptionKey);
             }
-            if (menuItem.CurrentToolTipText != lastRefreshToolTipKey)
+            var cubeToolTipText = GetCaptionByKey(lastRefreshToolTipKey);
+            if (menuItem.CurrentToolTipText != cubeToolTipText)
             {
-                menuItem.CurrentToolTipText = lastRefreshToolTipKey;
+                menuItem.SetToolTipTextKey(lastRefreshToolTipKey);
             }
         }
 
