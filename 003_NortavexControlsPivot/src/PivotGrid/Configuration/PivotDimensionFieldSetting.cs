@@ -22,6 +22,8 @@ namespace Nortavex.Controls.Pivot.PivotGrid.Configuration
             Caption = pivotGridField.Caption;
             SqlFieldName = pivotGridField.FieldName;
             AllowedAreas = pivotGridField.AllowedAreas;
+            DisplayFolder = pivotGridField.DisplayFolder;
+            Visible = pivotGridField.Visible;
         }
 
         [DataMember]
