@@ -23,6 +23,16 @@ namespace Nortavex.Controls.Pivot.PivotGrid.Configuration
             this.SqlFieldName = pivotGridField.FieldName;
             this.DisplayFolder = pivotGridField.DisplayFolder;
             this.CellFormat = new FormatInfoSetting(pivotGridField.CellFormat);
+            this.Visible = pivotGridField.Visible;
+        }
+
+        [OnDeserialized]
+        private void OnDeserialized(StreamingContext context)
+        {
+            if (this.CellFormat == null)
+            {
+                this.CellFormat = new FormatInfoSetting();
+            }
         }
 
         [DataMember]
