@@ -54,6 +54,15 @@ namespace Nortavex.Connectivity.Google
                   dataStore);
         }
       }
+      catch (TokenResponseException tokenResponseException)
+      {
+        if (tokenResponseException.Error != null && !string.IsNullOrEmpty(tokenResponseException.Error.Error))
+        {
+          throw new LocalizableException("YouAreNotAuthenticated", "You are not authenticated");
+        }
+
+        throw;
+      }
       catch (AggregateException exception)
       {
         // Only a token endpoint error with a non-empty error code becomes the localized "not
