@@ -171,9 +171,12 @@ namespace Nortavex.Business.Activities.Generation.Generators
 
 				foreach (var item in properties.Properties.GetProperties())
 				{
-					// Dictionary.Add throws if a property name matches a column name already added
-					// from the document info table.
-					document.Add(item.Name, item.Value);
+					// A property name that matches a column name already added from the document
+					// info table is skipped, so the document value wins, as in GenerateActivity.
+					if (!document.ContainsKey(item.Name))
+					{
+						document.Add(item.Name, item.Value);
+					}
 				}
 			}
 			finally
