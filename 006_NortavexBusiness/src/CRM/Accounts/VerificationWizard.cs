@@ -199,7 +199,7 @@ ORDER BY LastNameMatch DESC, PhoneMatch DESC";
                         {
                             matchingLastNameAdresPhone.Add(new ItemUniqueId(accountId, boId));
                         }
-                        else if (Convert.ToInt32(tableAccounts.GetValue(i, 2)) == 1)
+                        else if (Convert.ToInt32(tableAccounts.GetValue(i, 0)) == 1)
                         {
                             matchingLastName.Add(new ItemUniqueId(accountId, boId));
                         }
