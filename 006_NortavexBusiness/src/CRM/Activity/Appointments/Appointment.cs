@@ -1991,7 +1991,7 @@ AND Activity_RecycleBin = 0";
         protected long GetMasterRecurrenceId()
         {
             if (this.RecurrenceId == 0) return 0L;
-            var sql = $@"SELECT Recurrence_Master_Reccurence_ID
+            var sql = $@"SELECT Recurrence_Master_Recurrence_ID
 FROM terpRecurrences
 WHERE Recurrence_ID = {this.RecurrenceId}";
             return Convert.ToInt64(Portal.GetSQLValue(sql));
@@ -2263,7 +2263,7 @@ WHERE Activity_Recurrence_ID = {RecurrenceId} AND Activity_ID <> {ID}";
                         return false; // attendee editor is not opened
                     }
 
-                    return !this.currentAttendees.SequenceEqual(this.originalAttendees);
+                    return !this.CurrentAttendees.SequenceEqual(this.OriginalAttendees);
                 }
 
             }
