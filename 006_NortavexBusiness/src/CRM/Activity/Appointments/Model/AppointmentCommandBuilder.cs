@@ -98,7 +98,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments.Model
 
                 if (appointment.Resources.Any())
                 {
-                    commands.Add(new CreateResourceAppointmentsCommand(RecreateResources(appointment)));
+                    commands.Add(new CreateResourceAppointmentsCommand(RecreateResources(appointment), recurrenceCommand));
                 }
 
                 return commands;
