@@ -327,7 +327,7 @@ AND Recurrence_Master_Recurrence_ID IS NULL", ItemID);
 			biAppointment.Properties["CalendarActivity_OrganizerEmail"].ManagedValue = Properties["Recurrence_OrganizerEmail"].Value;
 			// When the appointment is assigned from the same person it is assigned to, the
 			// 'assigned from' field is cleared.
-			if (biAppointment.Properties["Activity_AssignedTo_Personnel_ID"].Value == biAppointment.Properties["Activity_AssignedFrom_Personnel_ID"].Value)
+			if (biAppointment.Properties["Activity_AssignedTo_Personnel_ID"].ValueAsInt64 == biAppointment.Properties["Activity_AssignedFrom_Personnel_ID"].ValueAsInt64)
 			{
 				biAppointment.Properties["Activity_AssignedFrom_Personnel_ID"].Value = null;
 			}
