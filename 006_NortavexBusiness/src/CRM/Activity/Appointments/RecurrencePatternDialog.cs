@@ -277,7 +277,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 
             // With no end date or no pattern there is nothing to count, so the count is cleared
             // rather than computed.
-            if (Properties[EndAfterPropertyName].ValueAsBoolean || Properties[EndDatePropertyName].IsEmpty || Properties[PatternDimensionPropertyName].IsEmpty)
+            if (Properties[NoEndDatePropertyName].ValueAsBoolean || Properties[EndDatePropertyName].IsEmpty || Properties[PatternDimensionPropertyName].IsEmpty)
                 return null;
 
             return RecurrenceFactory.CreateRecurrence(this, mapRecurrenceProperties)?.EffectiveNumberOfOccurrences;
