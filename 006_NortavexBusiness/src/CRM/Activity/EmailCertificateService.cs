@@ -179,9 +179,9 @@ namespace Nortavex.Business.CRM.Activity
                 try
                 {
                     row.MarkCertificateAsDeleted();
-                    // Saves each row immediately rather than into the passed script, so these
-                    // deletions do not wait for the script to execute.
-                    row.SaveAndClose();
+                    // Written into the passed script, so these deletions commit or roll back
+                    // with the rest of the transaction.
+                    row.SaveAndCloseToDBScript(dbs, false);
                 }
                 finally
                 {
