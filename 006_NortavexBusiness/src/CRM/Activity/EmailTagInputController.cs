@@ -165,7 +165,7 @@ namespace Nortavex.Business.CRM.Activity
 		{
 			// Linked tags are duplicates by item id; a plain address is a duplicate if any
 			// existing tag has the same e-mail ignoring case, whether linked or not.
-			return tagInputControl.Tags.Any(x => x.ItemUniqueId == tag.ItemUniqueId || (tag.ItemUniqueId.IsEmpty && string.Equals(GetTagEmail(tag), GetTagEmail(x), StringComparison.InvariantCultureIgnoreCase)));
+			return tagInputControl.Tags.Any(x => (!tag.ItemUniqueId.IsEmpty && x.ItemUniqueId == tag.ItemUniqueId) || (tag.ItemUniqueId.IsEmpty && string.Equals(GetTagEmail(tag), GetTagEmail(x), StringComparison.InvariantCultureIgnoreCase)));
 		}
 
 		private void BrowseForEmails(string browseGuid)
@@ -198,7 +198,7 @@ namespace Nortavex.Business.CRM.Activity
 
 			if (browseGuid == Constants.Activities.Objects.GlobalMailingList.Guid)
 			{
-				extraWhere += " AND ([{IsAdmin()}] = 0 OR [{SQLTemplate.MailDistributionLists.WhereGlobalListSecurity}])";
+				extraWhere += " AND ([{IsAdmin()}] <> 0 OR [{SQLTemplate.MailDistributionLists.WhereGlobalListSecurity}])";
 			}
 
 			MessageBoxButton confirmButton = MessageBoxButton.OK;
