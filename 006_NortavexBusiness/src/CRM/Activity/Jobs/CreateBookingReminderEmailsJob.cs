@@ -67,8 +67,8 @@ namespace Nortavex.Business.CRM.Activity.Jobs
             {
                 var appointment = Portal.OpenTypedItem<Appointment>(appointmentUniqueId);
 
-                // Only BW2CancelledException is caught per item; any other error ends the loop and
-                // goes to the outer handler.
+                // Errors are caught per item so the loop continues; BW2CancelledException ends the
+                // loop and goes to the outer handler.
                 try
                 {
                     AppointmentBookingSource appointmentBookingSource = new AppointmentBookingSource(appointment);
@@ -87,7 +87,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
 
                     bookingNotificationService.HandleBookingReminder(queueCommand);
                 }
-                catch (BW2CancelledException ex)
+                catch (Exception ex) when (!(ex is BW2CancelledException))
                 {
                     ts.Error(ex, $"Failed to process appointment booking reminder {appointmentUniqueId.Id}");
                 }
