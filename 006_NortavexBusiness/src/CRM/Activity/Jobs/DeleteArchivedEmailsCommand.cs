@@ -78,7 +78,7 @@ namespace Nortavex.Business.CRM.Activity.Jobs
         {
             string serverArchivePath = Constants.Activities.Registry.ServerArchivePath.Value?.Trim();
 
-            if(serverArchivePath.IsEmpty()) 
+            if(serverArchivePath.IsEmpty() || !Directory.Exists(serverArchivePath)) 
             {
                 ErrorText = $"Server archive directory {serverArchivePath} does not exist. Archiving operation has been cancelled.";
                 trace.TraceEvent(TraceEventType.Error, 1000, ErrorText);
