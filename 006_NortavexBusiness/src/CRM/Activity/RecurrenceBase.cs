@@ -813,11 +813,11 @@ namespace Nortavex.Business.CRM.Activity
 					Properties["Recurrence_DateEnd"].ReadOnly = true;
 					Properties["Recurrence_EndAfter"].ReadOnly = true;
 					Properties["Recurrence_NoEndDate"].ReadOnly = true;
+					return;
 				}
 
 				// This runs last so that an open-ended series still locks the end date and the
-				// count. It can also clear the locks set just above, because it assigns ReadOnly
-				// directly from the NoEndDate flag.
+				// count. An ended series returns above, so its locks are kept.
 				QueryEndDateReadOnly();
 				return;
 			}
