@@ -37,8 +37,8 @@ namespace Nortavex.Business.CRM.Activity
         }
 
         /// <summary>
-        /// Certificate known but no signature status: tampering and revocation are reported as "No"
-        /// and trust as "Yes" without checking; expiry uses IsValidNow.
+        /// Certificate known but no signature status: tampering, revocation and trust are reported
+        /// as not available; expiry uses IsValidNow.
         /// </summary>
         public string GetSignatureTooltipText(
             EmailCertificateMetadata certificateMetadata, 
@@ -57,12 +57,12 @@ namespace Nortavex.Business.CRM.Activity
             template.SetString("certIssuedBy", certificateMetadata.IssuedBy ?? GetCaptionByKey("NotAvailable"));
             template.SetLocalizableMessage("certValidity", 
                 GetCertificateValidityText(certificateMetadata?.ValidFrom, certificateMetadata?.ValidUntil));
-            template.SetTranslation("certTampered", "No");
+            template.SetTranslation("certTampered", "NotAvailable");
             template.SetTranslation("certExpired", certificateMetadata.IsValidNow ? "No" : "Yes");
             template.SetTranslation("certSignerMatches", 
                 string.Equals(certificateMetadata.SubjectEmail, senderEmail, StringComparison.InvariantCultureIgnoreCase) ? "Yes" : "No");
-            template.SetTranslation("certRevoked", "No");
-            template.SetTranslation("certTrusted", "Yes");
+            template.SetTranslation("certRevoked", "NotAvailable");
+            template.SetTranslation("certTrusted", "NotAvailable");
             return LocalizableMessageTranslator.Translate(template);
         }
         
