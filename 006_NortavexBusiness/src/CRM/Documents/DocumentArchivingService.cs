@@ -40,12 +40,13 @@ namespace Nortavex.Business.CRM.Documents
         /// <param name="userId">User id, which executed the restoring</param>
         public void RestoreDocument(string serverArchivePath, long documentId, long documentBOID, long userId)
         {
-            // The CPortal call is not awaited here, so restore errors there do not reach this
-            // caller, unlike ArchiveDocument which blocks on the result.
+            // Like ArchiveDocument, this waits synchronously for CPortal so restore errors there
+            // reach this caller.
             if (cPortalConnection.IsConfigured)
             {
                 cPortalConnection.Client.ApiV1PrimeDocumentRestoreFromArchiveAsync(
-                    new RestoreFromArchiveDocumentCommand { DocumentId = (int)documentId });
+                    new RestoreFromArchiveDocumentCommand { DocumentId = (int)documentId })
+                    .ConfigureAwait(false).GetAwaiter().GetResult();
             }
             else
             {
@@ -196,7 +197,7 @@ namespace Nortavex.Business.CRM.Documents
         /// <param name="userId">User id which executed the archiving</param>
         public void ArchiveDocument(string serverArchivePath, long documentId, long documentBoid, long userId)
         {
-            // Unlike RestoreDocument, this waits synchronously for CPortal so errors surface here.
+            // Like RestoreDocument, this waits synchronously for CPortal so errors surface here.
             if (cPortalConnection.IsConfigured)
             {
                 cPortalConnection.Client
