@@ -544,8 +544,7 @@ WHERE ItemSecuritySetting_Related_Item_ID = {sourceDocument.ID}",
             {
                 // The portal created the document before the relation call, so a failed link
                 // leaves a document with no relations; it is deleted permanently, bypassing the
-                // recycle bin. The exception is not rethrown and the caller still receives the id
-                // of the deleted document.
+                // recycle bin. The exception is then rethrown to the caller.
                 trace.Error(ex, $"Document {createdDocument.Id} was deleted due to an error in setting related links");
 
                 await cPortalConnection.Client.ApiV1PrimeDocumentDeleteForeverAsync(new DeleteDocumentForeverCommand
@@ -553,6 +552,7 @@ WHERE ItemSecuritySetting_Related_Item_ID = {sourceDocument.ID}",
                     DocumentId = (int)createdDocument.Id,
                     ByPassingRecycleBin = true
                 }).ConfigureAwait(false);
+                throw;
             }
 
             StopLogging(watch, "document links created");
@@ -984,9 +984,9 @@ FROM (
 
             var attachmentsRelationPolicy = ContainerFactory.GetItem<IAttachmentsRelationPolicy>();
             var securitySettings = new DocumentSecuritySettings();
-            // These settings are built but not passed on; the document uses whatever security
-            // createDocumentParameters already holds.
+            // These settings replace whatever security createDocumentParameters already holds.
             securitySettings.SetSecurity(privateSecuritySettingsId);
+            createDocumentParameters.DocumentSecuritySettings = securitySettings;
 
             return await CreateDocumentAsync(createDocumentParameters, attachmentsRelationPolicy.GetDocumentRelationsIdByOwnerType(attachmentUniqueId.Id)).ConfigureAwait(false);
         }
