@@ -365,10 +365,10 @@ namespace Nortavex.Business.CRM.Documents
         {
 
           var value = ProcessFormattedText(column, di.Table.GetValueAsString(0, column.Index), fileName);
-          AppendValue(value, line, hasStarted);
+          AppendValue(MakeTextWordConfigurationConform(value), line, hasStarted);
         }
 
-        hasStarted = true;
+        hasStarted = hasStarted || dateColumnNames.Contains(column.Name) || valueColumnNames.Contains(column.Name);
       }
       line.Append("\r\n");
 
@@ -552,9 +552,9 @@ namespace Nortavex.Business.CRM.Documents
       }
 
       AppendValue(dateTimeString, line, hasStarted);
-      AppendValue(shortDateFormatStr, line, hasStarted);
-      AppendValue(mediumDateFormatStr, line, hasStarted);
-      AppendValue(mediumMediumDateFormatStr, line, hasStarted);
+      AppendValue(shortDateFormatStr, line, true);
+      AppendValue(mediumDateFormatStr, line, true);
+      AppendValue(mediumMediumDateFormatStr, line, true);
     }
 
     private void AppendValue(string value, StringBuilder line, bool hasStarted)
