@@ -67,8 +67,8 @@ WHERE
 			{
 				allowedPriorities.Add(EmailSendingPriority.AsProjectAccount);
 
-				// AsProjectAccountAtTime is added only when no start time is given.
-				if (!startTime.HasValue)
+				// AsProjectAccountAtTime is added only when a start time is given.
+				if (startTime.HasValue)
 				{
 					allowedPriorities.Add(EmailSendingPriority.AsProjectAccountAtTime);
 				}
