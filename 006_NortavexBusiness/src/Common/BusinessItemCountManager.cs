@@ -112,7 +112,7 @@ namespace Nortavex.Business.Common
             };
             // Another view with an equal Info reuses that view's id list (copied) instead of
             // querying the database again. A view whose count came from a scalar query has no
-            // ColumnIdName, so its copy starts empty.
+            // ColumnIdName, so its copy takes the scalar count instead.
             var existingView = countsForExplorerViews.FirstOrDefault(x => object.Equals(x.Value.Info, info)).Value;
             if (existingView != null)
             {
@@ -121,6 +121,10 @@ namespace Nortavex.Business.Common
                     ColumnIdName = existingView.Value.ColumnIdName
                 };
                 result.Value.AddRange(existingView.Value.ItemIds);
+                if (existingView.Value.ColumnIdName.IsEmpty())
+                {
+                    result.Value.Count = existingView.Value.Count;
+                }
                 return result;
             }
 
@@ -644,8 +648,8 @@ namespace Nortavex.Business.Common
 
         /// <summary>
         /// Finds the number after the first "TOP" token separated by spaces, for example "SELECT
-        /// TOP 100 ID ..." gives 100. It returns zero if there is none, and the match is
-        /// case-sensitive.
+        /// TOP 100 ID ..." or "TOP (100)" gives 100. It returns zero if there is none or it is no
+        /// number, and the match is case-sensitive.
         /// </summary>
         private int GetTopValue(string sqlQuery)
         {
@@ -656,7 +660,7 @@ namespace Nortavex.Business.Common
             {
                 if ("TOP".Equals(keywords[i]))
                 {
-                    return int.Parse(keywords[i + 1]);
+                    return i + 1 < keywords.Length && int.TryParse(keywords[i + 1].Trim('(', ')'), out var top) ? top : 0;
                 }
             }
 
