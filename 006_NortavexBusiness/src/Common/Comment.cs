@@ -154,7 +154,7 @@ WHERE UserCommentSubscription_Comment_ID = @rootID AND UserCommentSubscription_U
         private string GetRootCommentIdQuery(string commentId)
         {
             return
-                "DECLARE @rootID INT\r\n" +
+                "DECLARE @rootID INT;\r\n" +
                 "WITH CommentTree (Comment_ID, Comment_User_ID, Comment_Parent_Comment_ID)\r\n" +
                 "   AS\r\n" +
                 "   (    \r\n" +
