@@ -331,7 +331,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Commerce
                     {
                         ItemId = new ItemUniqueId(Constants.Sales.Objects.Quote.Guid),
                         OrderValue = Convert.ToDecimal(row["OrdersValue"].ToString()),
-                        Invoiced = Convert.ToDecimal(row["InvoicedValue"].ToString()),
+                        Invoiced = row["InvoicedValue"] == null ? decimal.Zero : Convert.ToDecimal(row["InvoicedValue"].ToString()),
                         CompanyCurrency = row["CompanyCurrency"].ToString(),
                     };
                     // Guards against dividing by zero when orders sum to zero; e.g. 250 invoiced
