@@ -119,12 +119,12 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                             MyOpportunityPeriodFilter.NextWeek, filter.Replace(
                                                                         "START_DT",
                                                                         businessItem.Portal.DBHelper.GetTimeStamp(
-                                                                            thisWeeksStart.AddDays(7),
+                                                                            thisWeeksStart.AddDays(8),
                                                                             DateFormat.ShortDate))
                                                                     .Replace(
                                                                         "END_DT",
                                                                         businessItem.Portal.DBHelper.GetTimeStamp(
-                                                                            nextWeeksStart.AddDays(7),
+                                                                            nextWeeksStart,
                                                                             DateFormat.ShortDate))
                         },
                         {
