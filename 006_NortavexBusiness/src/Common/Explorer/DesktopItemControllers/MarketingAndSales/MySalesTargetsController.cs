@@ -279,16 +279,18 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                                 FROM terpSalesDocumentsItems
                                 INNER JOIN terpSalesDocuments
                                     ON SalesDocument_ID = SalesDocumentItem_SalesDocument_ID
-		                            INNER JOIN terpSalesTargetsItemsPersonnels ON SalesTargetItemPersonnel_Personnel_ID = SalesDocumentItem_Personnel_ID
-		                            INNER JOIN terpSalesTargetsItemsProducts ON SalesDocumentItem_ProductVariant_ID = SalesTargetItemProduct_ProductVariant_ID
-		                            INNER JOIN terpSalesTargetsItems ON SalesTargetItemPersonnel_SalesTargetItem_ID = SalesTargetItem_ID AND SalesTargetItemProduct_SalesTargetItem_ID = SalesTargetItem_ID
-		                            INNER JOIN terpSalesTargets ON SalesTarget_Id = SalesTargetItem_SalesTarget_ID
                                 WHERE
 	                            SalesDocument_BOID IN ({ Constants.Sales.Objects.Invoice.Id }, { Constants.Sales.Objects.CreditNote.Id })
                                         AND SalesDocument_Edit_Status_Dimension_ID NOT IN ({ Constants.Sales.Dimensions.EditStatusDeleted.Id }, { Constants.Sales.Dimensions.EditStatusInProcess.Id }, { Constants.Sales.Dimensions.EditStatusChecking.Id })
                                         AND SalesDocument_Company_ID = { companyID }
                                         AND ({ filterConditionsActualVals[salesTagetDateRangeFilterKind].WhereCondition })
-			                            AND SalesTarget_Company_ID = { companyID }
+			                            AND EXISTS (SELECT 1 FROM terpSalesTargetsItemsPersonnels
+		                            INNER JOIN terpSalesTargetsItems ON SalesTargetItemPersonnel_SalesTargetItem_ID = SalesTargetItem_ID
+		                            INNER JOIN terpSalesTargetsItemsProducts ON SalesTargetItemProduct_SalesTargetItem_ID = SalesTargetItem_ID
+		                            INNER JOIN terpSalesTargets ON SalesTarget_Id = SalesTargetItem_SalesTarget_ID
+		                            WHERE SalesTargetItemPersonnel_Personnel_ID = SalesDocumentItem_Personnel_ID
+		                            AND SalesTargetItemProduct_ProductVariant_ID = SalesDocumentItem_ProductVariant_ID
+			                            AND SalesTarget_Company_ID = { companyID })
                                         AND SalesDocumentItem_Personnel_ID = { BusinessItem.Portal.User.ID }";
 
             args.Add("sqlActualVals", BusinessItem.ReplaceSQL(sqlActualValsSql));
@@ -302,6 +304,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                             inner join terpSalesTargets slsTarget on slsTarget.SalesTarget_ID = SalesTargetItem_SalesTarget_ID
                             where
                             SalesTargetItemPersonnel_Personnel_ID = {BusinessItem.Portal.User.ID}
+                            and slsTarget.SalesTarget_Company_ID = {companyID}
                             and {filterConditionsTargetsVals[salesTagetDateRangeFilterKind].WhereCondition}";
             args.Add("sqlTargetsVals", BusinessItem.ReplaceSQL(sqlTargetsVals));
 
