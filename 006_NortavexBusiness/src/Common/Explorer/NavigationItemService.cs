@@ -130,7 +130,10 @@ namespace Nortavex.Business.Common.Explorer
         {
             // Recording the item here lets GetActiveItemForShow return it the next time its group
             // is shown.
-            explorerController.LastActivatedItems[info.GroupURI] = info;
+            if (info != null)
+            {
+                explorerController.LastActivatedItems[info.GroupURI] = info;
+            }
             activeNavigationItem = info;
             if (activeNavigationItem == null)
             {
