@@ -172,9 +172,9 @@ WHERE Activity_ID IN (" + string.Join(", ", items.Select(i => i.ItemId!.Value.Id
 
 		var replaceValue = businessItem.Portal.Translation.GetTranslationText("LinkRemoved");
 
-		return items.Select(i =>
+		return items.Where(i => activityInfos.ContainsKey(i.ItemId!.Value.Id)).Select(i =>
 		{
-			// Throws if a reminder's activity was not returned by the query.
+			// Reminders whose activity was not returned by the query are skipped above.
 			var activityInfo = activityInfos[i.ItemId!.Value.Id];
 			var text = new System.Text.StringBuilder();
 			text.AppendLine($"{activityInfo.DateStart.ToShortDateString()} {activityInfo.DateStart.ToShortTimeString()}");
