@@ -187,10 +187,9 @@ public class ManageRelationService : IManageRelationService
                 .Select(c => $"{c.AsString(firstRelationPropertyName)}.{c.AsString(secondRelationPropertyName)}")
                 .ToHashSet(StringComparer.InvariantCultureIgnoreCase);
 #nullable restore
-            // A value is kept if at least one id in the batch still lacks it. All kept values are
-            // passed for every id, so ids that already have the link get it again.
+            // Each id gets only the values it still lacks, so existing links are not created again.
             CreateRelationByBusinessItem(batchIds,
-                values.Where(val => batchIds.Any(rid => !notApplicableIds.Contains($"{rid}.{val}"))).ToArray(), 
+                rid => values.Where(val => !notApplicableIds.Contains($"{rid}.{val}")).ToArray(), 
                 firstRelationPropertyName, secondRelationPropertyName, relationItemGuid, additionalProps);
         }
         else
@@ -216,7 +215,7 @@ public class ManageRelationService : IManageRelationService
         throw new ArgumentException($"Unable to parse relationItemGuid:{relationItemGuid}");
     }
 
-    private void CreateRelationByBusinessItem(long[] batchIds, long[] values, string firstRelationPropertyName, string secondRelationPropertyName, string relationItemGuid, Dictionary<string, object> propertiesWithValues)
+    private void CreateRelationByBusinessItem(long[] batchIds, Func<long, long[]> valuesOfId, string firstRelationPropertyName, string secondRelationPropertyName, string relationItemGuid, Dictionary<string, object> propertiesWithValues)
     {
         // All item changes are written into one transactional script and executed only after the
         // loop, so the batch commits together.
@@ -228,7 +227,7 @@ public class ManageRelationService : IManageRelationService
             {
                 item = portal.OpenItem(id, BusinessItem.OpenStyle.OpenForWrite);
                 item.AddRelationToDBScipt(script, firstRelationPropertyName, secondRelationPropertyName,
-                    relationItemGuid, values, propertiesWithValues);
+                    relationItemGuid, valuesOfId(id), propertiesWithValues);
                 item.SaveAndCloseToDBScript(script, false);
             }
             finally
@@ -278,9 +277,14 @@ public class ManageRelationService : IManageRelationService
         }
         else
         {
-            // The provider path removes all values in one call on the controller that was resolved
-            // for the first record.
-            controller.OnRemoveRelationAction(itemGuid, values).ConfigureAwait(false).GetAwaiter().GetResult();
+            // The provider path removes all values through the provider resolved for each record.
+            foreach (var id in idRange)
+            {
+                ContainerFactory.GetItem<IControlDataProviderFactory>()
+                    .GetControlDataProvider(portal.GetItemBOGUID(id), id)
+                    .OnRemoveRelationAction(itemGuid, values)
+                    .ConfigureAwait(false).GetAwaiter().GetResult();
+            }
         }
     }
 }
