@@ -216,8 +216,7 @@ namespace Nortavex.Business.Common
             try
             {
                 var reportBoidsToIdsCache = GetOrLoadReportsCache();
-                // If the first business object has no reports, the result is empty. Later business
-                // objects that have no entry are skipped rather than emptying the intersection.
+                // If any selected business object has no reports, the result is empty.
                 if (!reportBoidsToIdsCache.TryGetValue(itemBoids.First(), out var reportIdsWithPermission))
                 {
                     return [];
@@ -227,7 +226,7 @@ namespace Nortavex.Business.Common
                 {
                     if (!reportBoidsToIdsCache.TryGetValue(boid, out var reportIds))
                     {
-                        continue;
+                        return [];
                     }
                     // Narrows to the reports shared by every selected business object that has
                     // reports.
