@@ -197,9 +197,9 @@ namespace Nortavex.Business.Common
         {
             MessageBoxButton messageBoxButton = MessageBoxButton.Cancel;
             long[] webIds = owner.BrowseMultiSelect(browseGuid, string.Empty, string.Empty, ref messageBoxButton);
-            // This also returns when nothing was picked. A null array with a non-Cancel button
-            // goes on to the loop.
-            if (messageBoxButton == MessageBoxButton.Cancel || webIds is not null && !webIds.Any())
+            // This also returns when nothing was picked. A null array also returns, whatever the
+            // button.
+            if (messageBoxButton == MessageBoxButton.Cancel || webIds is null || !webIds.Any())
             {
                 return;
             }
