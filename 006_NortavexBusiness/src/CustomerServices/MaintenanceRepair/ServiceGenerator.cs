@@ -538,8 +538,8 @@ WHERE MaintenancePersonnel_MaintenanceService_ID = {maintenanceServiceId}");
                 .ToList();
             // Picks the employee flagged as default, else the first listed one. OrderByDescending
             // is a stable sort, so among several defaults the first in query order wins. With no
-            // personnel rows FirstOrDefault returns a default tuple whose Item is null, and
-            // reading .Id then throws.
+            // personnel rows FirstOrDefault returns a default tuple whose Item is the default id, and the
+            // default employee id is then 0.
             source.DefaultEmployeeId = employees
                 .OrderByDescending(x => x.IsDefault)
                 .FirstOrDefault()
