@@ -179,6 +179,7 @@ WHERE
                 filterQuery = $@"{rentalObjectStatusFormat} 
 WHERE 
     RentalObject_ID = {itemId} AND
+    RentalObject_Active = 1 AND
     RentalObject_Status_Dimension_ID IN ({string.Join(", ", rentalObjectStatusesToShow)})";
             }
 
