@@ -386,7 +386,7 @@ WHERE
                 return;
 
             //Try to find nearest time period end
-            end = workTimes.Where(i => i.End.Date <= end).Max(i => i.End);
+            end = workTimes.Where(i => i.End <= end).Select(i => i.End).DefaultIfEmpty(end).Max();
 
             serviceOrder.Duration = end - serviceOrder.Start.Value;
         }
@@ -492,7 +492,8 @@ WHERE
                 return;
             // The button stays disabled until loading finishes, which prevents overlapping
             // refreshes. The finally block re-enables it only while the board is still open.
-            refreshMenuItem.Enabled = false;
+            if (refreshMenuItem != null)
+                refreshMenuItem.Enabled = false;
             try
             {
                 //Select all avaiable employees.
@@ -554,7 +555,7 @@ WHERE
             }
             finally
             {
-                if (!IsClosed)
+                if (!IsClosed && refreshMenuItem != null)
                     refreshMenuItem.Enabled = true;
             }
         }
