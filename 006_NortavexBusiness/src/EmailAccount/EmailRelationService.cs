@@ -50,7 +50,7 @@ namespace Nortavex.Business.EmailAccount
                 "    LEFT JOIN terpAccounts ON Account_ID=EmailAddress_Item_ID\r\n" +
                 "    LEFT JOIN terpAccountsContacts ON AccountContact_ID=EmailAddress_Item_ID\r\n" +
                 "    LEFT JOIN terpPersonnels ON Personnel_ID=EmailAccount_Item_ID\r\n" + "WHERE\r\n" +
-                "    EmailAddress_Address = '" + emailAddress.Replace("'", "''") + "'\r\n" + "ORDER BY Active";
+                "    EmailAddress_Address = '" + emailAddress.Replace("'", "''") + "'\r\n" + "ORDER BY Active DESC";
             Table t = bi.Portal.GetTableNoCacheUpdate(query);
             // An unknown address falls back to a domain match, and only when no customer is set
             // yet.
@@ -65,7 +65,7 @@ namespace Nortavex.Business.EmailAccount
             }
 
             // Each field is filled only while still zero, so the first matching row wins; rows
-            // come ordered by Active, so inactive (0) rows precede active ones.
+            // come ordered by Active descending, so active rows precede inactive (0) ones.
             for (int num = 0; num <= t.RowCount - 1; num++)
             {
                 long valueAsInt = t.GetValueAsInt64(num, 0);
