@@ -370,7 +370,7 @@ ORDER BY [EmailRule_OrderBy]";
 
             // An active text-and-subject reply has to carry a message content whose Subject is not
             // empty. Only the first value is checked.
-            return info.IsActive && (info.Values == null || string.IsNullOrEmpty(((Business.Common.EmailMessageContent)info.Values[0]).Subject));
+            return info.IsActive && (info.Values == null || info.Values.IsEmpty() || string.IsNullOrEmpty(((Business.Common.EmailMessageContent)info.Values[0]).Subject));
 
         }
 
