@@ -99,10 +99,13 @@ namespace Nortavex.Business.ERP.SalesTargets.Aggregation
             t.SetValue(dataRow, "Dimension_ID", mainGroupFakeId.Value);
             t.SetValue(dataRow, "Runtime_Code", Portal.Cache.GetItemTextMedium(target.MainGroupId));
             t.SetValue(dataRow, "Dimension_Parent_Dimension_ID", aggregationStructure.GetPersonnelId(target));
-            // Only groups where this employee has a target feed the main group's actual amount.
-            // This keeps level 2 in step with the level 1 filter.
+            // For target rows only groups where this employee has a target feed the main group's actual
+            // amount; "Other" rows take every sale in the main group whose employee has no target in
+            // its group. This keeps level 2 in step with the level 1 filter.
             var aggregationGroupIds = personnelData.Where(x => x.MainGroupId == target.MainGroupId && x.PersonnelId == target.PersonnelId).Select(x => x.GroupId).ToHashSet();
-            var aggregationData = data.Where(x => aggregationGroupIds.Contains(x.GroupId) && x.PersonnelId == target.PersonnelId);
+            var aggregationData = calculatePercent
+                ? data.Where(x => aggregationGroupIds.Contains(x.GroupId) && x.PersonnelId == target.PersonnelId)
+                : data.Where(x => x.MainGroupId == target.MainGroupId && !personnelData.Any(p => p.PersonnelId == x.PersonnelId && p.GroupId == x.GroupId));
             var aggregationPersonnelData = personnelData.Where(x => x.MainGroupId == target.MainGroupId && x.PersonnelId == target.PersonnelId);
             var mainGroupAmountTotal = aggregationPersonnelData.Select(x => x.AmountTotal).Sum();
             var mainGroupAmountToDate = aggregationPersonnelData.Select(x => x.AmountToDate).Sum();
@@ -142,7 +145,8 @@ namespace Nortavex.Business.ERP.SalesTargets.Aggregation
             t.SetValue(dataRow, "Dimension_ID", groupFakeId.Value);
             t.SetValue(dataRow, "Runtime_Code", Portal.Cache.GetItemTextMedium(target.GroupId));
             t.SetValue(dataRow, "Dimension_Parent_Dimension_ID", aggregationStructure.GetMainGroupFakeId(target));
-            var aggregationData = data.Where(x => x.GroupId == target.GroupId && x.PersonnelId == target.PersonnelId);
+            // An "Other" group row takes the sales of every employee without a target in the group.
+            var aggregationData = data.Where(x => x.GroupId == target.GroupId && (calculatePercent ? x.PersonnelId == target.PersonnelId : !personnelData.Any(p => p.PersonnelId == x.PersonnelId && p.GroupId == x.GroupId)));
             // FirstOrDefault gives null for sale-only groups, and then the targets fall back to 0.
             // If there are several target rows for one group, only the first counts.
             var aggregationPersonnelData = personnelData.Where(x => x.GroupId == target.GroupId && x.PersonnelId == target.PersonnelId).FirstOrDefault();
