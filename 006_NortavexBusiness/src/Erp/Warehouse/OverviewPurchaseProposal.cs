@@ -212,6 +212,8 @@ AND JobEngineEntry_Status_Dimension_ID IN ({1}, {2})",
                     // unchanged when there is no due date.
                     bi.Properties["ProductVariantDemandItem_DateOrderDeadline"].ManagedValue = bi.Properties["ProductVariantDemandItem_DateDue"].ValueAsDateTime.AddDays(-procurement);
                 }
+
+                bi.Properties.SuppressPropertyChanged = false;
             });
         }
 
