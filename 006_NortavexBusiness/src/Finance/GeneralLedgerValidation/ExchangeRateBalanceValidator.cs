@@ -223,6 +223,9 @@ INNER JOIN
     AND FinancialDocument_Date < {sqlEnd}
     GROUP BY FinancialDocumentItem_Currency_ID
 ) maxDates ON maxDates.FinancialDocumentItem_Currency_ID=fdi.FinancialDocumentItem_Currency_ID AND maxDates.FinancialDocument_Date=fd.FinancialDocument_Date
+WHERE fd.FinancialDocument_Company_ID = {companyId}
+AND fd.FinancialDocument_Status_Dimension_ID={Constants.Finance.Dimensions.FinancialDocumentStatusReleased.Id}
+AND fd.FinancialDocument_BOID = {ExchangeRateDifferenceDocument.Id}
 ORDER BY fd.FinancialDocument_Number DESC";
 
             var results = portal.GetTables(sqlSaldo, sqlLastExchangeRates);
