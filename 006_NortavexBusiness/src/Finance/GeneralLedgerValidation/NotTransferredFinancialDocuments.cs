@@ -92,13 +92,13 @@ namespace Nortavex.Business.Finance.GeneralLedgerValidation
             var financialsTransferService = ContainerFactory.GetItem<IGeneralLedgerTransferService>();
             var transferParameters = new GeneralLedgerTransferParameters(endDate, transferDebtors, transferCreditors);
 
-            // The branches are exclusive: when debtors are selected, creditor and expense
-            // documents are not added, even if creditors are selected as well.
+            // The branches are independent: debtor documents and creditor and expense
+            // documents are each added when their option is selected.
             if (transferDebtors)
             {
                 transferParameters.AddDocuments(tgDeptorDocument.InnerTable.GetTableRows().Select(c => new ItemUniqueId(c.AsInt64("SalesDocument_ID"), c.AsInt64("SalesDocument_BOID"))).ToList());
             }
-            else if (transferCreditors)
+            if (transferCreditors)
             {
                 transferParameters.AddDocuments(tgCreditorDocument.InnerTable.GetTableRows().Select(c => new ItemUniqueId(c.AsInt64("PurchaseDocument_ID"), c.AsInt64("PurchaseDocument_BOID"))).ToList());
                 // Expense documents use the same purchase document columns as creditors, so both
