@@ -82,9 +82,9 @@ GROUP BY SalesDocument_Currency_ID, FinancialAccount_ID ";
 
         public override List<OutstandingAccountsDocumentDTO> GetOutstandingAccountsTable(long companyId, DateTime end, BusinessItem parentBI)
         {
-            // Unlike the account query, the end date is not moved forward here, and documents are
-            // kept on or before the end timestamp.
-            var endDate = BusinessProperty.GetTimeStamp(end, Microsoft.VisualBasic.DateFormat.GeneralDate);
+            // As in the account query, the end date is moved one day forward and compared with "<",
+            // so the last day is fully included.
+            var endDate = BusinessProperty.GetTimeStamp(end.AddDays(1), Microsoft.VisualBasic.DateFormat.GeneralDate);
             // One document group gives positive totals and the other negative ones, so the sum
             // nets them. A document of another kind in the selected set gives NULL for the amount.
             // A document counts as outstanding when it has no payment date or was paid after the
@@ -111,9 +111,9 @@ AND
 AND
     (SalesDocument_Status_Dimension_ID = [{{GetItemIDbyGuid(dc47d658-b927-4643-8244-f166baed424a)}}][{{-- Status Debtor--}}] OR (SalesDocument_Status_Dimension_ID = [{{GetItemIDbyGuid(b255a3d1-216c-43ec-9466-9b1942cd32de)}}][{{-- Status Closed--}}] AND SalesDocument_DateClearing IS NOT NULL  AND SalesDocument_DatePayment IS NOT NULL ))
 AND
-    {endDate} >= SalesDocument_Date
+    {endDate} > SalesDocument_Date
 AND
-    (SalesDocument_DatePayment IS NULL OR SalesDocument_DatePayment > {endDate} )
+    (SalesDocument_DatePayment IS NULL OR SalesDocument_DatePayment >= {endDate} )
 ORDER BY SalesDocument_Date";
             // This query reads through portal.GetTable, while the account query uses the
             // no-cache-update variant.
