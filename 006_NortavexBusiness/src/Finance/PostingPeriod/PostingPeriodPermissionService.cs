@@ -157,6 +157,8 @@ AND BookingLimitationUser_BOID = {Constants.Finance.Objects.PostingPeriodUser.Id
 
         private static IEnumerable<DateTime> GetDateRange(DateTime startDate, DateTime endDate)
         {
+            startDate = startDate.Date;
+            endDate = endDate.Date;
             if (endDate < startDate)
             {
                 throw new ArgumentException("endDate must be greater than or equal to startDate");
