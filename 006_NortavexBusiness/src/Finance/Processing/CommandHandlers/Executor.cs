@@ -20,12 +20,11 @@ namespace Nortavex.Business.Finance.Processing.CommandHandlers
     {
         private static readonly TraceSource Trace = new TraceSource("Business.Financials.Processing");
         /// <summary>
-        /// Shared by all executors and filled once; handlers keep the portal from the first
-        /// executor created, and the null check in CreateHandlers is not guarded by a lock.
+        /// Filled once per executor; handlers use the portal of the executor that created them.
         /// </summary>
-        private static Dictionary<Type, ICommandHandler> Handlers;
+        private Dictionary<Type, ICommandHandler> Handlers;
 
-        private static void CreateHandlers(Portal portal)
+        private void CreateHandlers(Portal portal)
         {
             if (Handlers != null)
             {
