@@ -371,7 +371,7 @@ AND ({7}) ", prefix, prefix, prefix, prefix, CDBStr(DebtorRelationGuid), prefix,
 
             if (amount.HasValue)
             {
-                query += string.Concat(" AND ", prefix, "Document_AmountTotal = ", amount.Value);
+                query += string.Concat(" AND ", prefix, "Document_AmountTotal = ", amount.Value.ToString(System.Globalization.CultureInfo.InvariantCulture));
             }
 
             return LoadDocumentsByQuery(prefix, query);
