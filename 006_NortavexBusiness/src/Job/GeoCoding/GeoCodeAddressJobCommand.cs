@@ -53,7 +53,7 @@ namespace Nortavex.Business.Job.GeoCoding
             var geocodingProvider = ContainerFactory.GetItem<IGeocodingProvider>();
             // Blocks on the asynchronous call. Cancellation surfaces as the BW2 cancelled
             // exception caught below.
-            var coordinates = geocodingProvider.GetCoordinatesAsync(addressData).Result;
+            var coordinates = geocodingProvider.GetCoordinatesAsync(addressData).GetAwaiter().GetResult();
 
             if (coordinates != null)
             {
