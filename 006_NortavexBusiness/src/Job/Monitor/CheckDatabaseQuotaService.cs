@@ -1,6 +1,7 @@
 using OblaTec.BW2Browser;
 using System;
 using System.Diagnostics;
+using System.Globalization;
 
 namespace Nortavex.Business.Job.Monitor
 {
@@ -71,9 +72,9 @@ WHERE DBLength_Item_ID IS NULL AND DBLength_Key = 4 AND DBLength_Length / 1000 >
                 throw new Exception($"sp_spaceused returned a string that cannot be split into a [value unit] pair: {str}");
             }
 
-            // Parses with the current culture, so the decimal separator depends on the server's
-            // culture.
-            if (!double.TryParse(descriptionParts[0], out var spaceUsed))
+            // Parses with the invariant culture, so the decimal separator does not depend on the
+            // server's culture.
+            if (!double.TryParse(descriptionParts[0], NumberStyles.Float, CultureInfo.InvariantCulture, out var spaceUsed))
             {
                 throw new Exception($"Failed to parse the output of the sp_spaceused to a double: {str}");
             }
