@@ -52,7 +52,7 @@ namespace Nortavex.Business.Map
                                 Longitude = Convert.ToDecimal(row["Account_Longitude"]),
                                 Name = row["Account_LastName"]?.ToString(),
                                 Caption = row["Account_LastName"]?.ToString(),
-                                Description = row["Account_Street"].ToString() + " " + row["Account_HouseNumber"].ToString() + " " + row["Account_AddressLine1"].ToString()
+                                Description = row["Account_Street"]?.ToString() + " " + row["Account_HouseNumber"]?.ToString() + " " + row["Account_AddressLine1"]?.ToString()
                             }).ToList();
 
             ShiftCoordinatesOnSameLocation(rawData);
