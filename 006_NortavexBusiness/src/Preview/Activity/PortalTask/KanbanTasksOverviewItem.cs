@@ -250,7 +250,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
 
             // Permission is checked for this specific item id, not only for its object type.
             checkItemResult.HasPermission = portal.User.HasPermission(itemInfo.SecurityGroupGUID, ItemPermission.Modify, itemInfo, itemUID.Id);
-            checkItemResult.IsLocked = portal.IsLocked(itemUID.Boid);
+            checkItemResult.IsLocked = portal.IsLocked(itemUID.Id);
             if (!checkItemResult.HasPermission)
                 return "No Write Permission";
             else if (checkItemResult.IsLocked)
