@@ -498,9 +498,9 @@ namespace Nortavex.Business.Preview.CRM.Documents
                 CurrentDataRowsCount += BatchRowsCount;
             }
             var queryResult = PaginationProcessing(ReplaceSQL(query));
-            // The paged query is kept so that GetDataRow can fetch a single row later by appending
+            // The unpaged query is kept so that GetDataRow can fetch a single row later by appending
             // a Document_ID condition to this same text.
-            GetDataSQL = queryResult;
+            GetDataSQL = ReplaceSQL(query);
 
             var documentsTable = await portal.GetTableAsync(queryResult);
             
