@@ -239,7 +239,10 @@ namespace Nortavex.Business.Preview
         protected override void OnClose(ref bool cancel)
         {
             if (this.EnteringEditmode || this.PreviewManager == null)
+            {
+                base.OnClose(ref cancel);
                 return;
+            }
 
             try
             {
