@@ -10,7 +10,7 @@ namespace Nortavex.Business.Sales.Contracts
         private readonly string SelectVersionInvoicesSql = string.Format(
 @"SELECT
 tVersions.SalesDocument_Abo_SalesDocument_ID AS Contract_SalesDocument_ID
-, tVersions.SalesDocument_Abo_DatePeriodStart AS Contract_SalesDocument_Abo_DatePeriodStart
+, tContracts.SalesDocument_Abo_DatePeriodStart AS Contract_SalesDocument_Abo_DatePeriodStart
 , tVersions.SalesDocument_ID AS Version_SalesDocument_ID
 , tVersions.SalesDocument_DateStart AS Version_SalesDocument_DateStart
 , tVersions.SalesDocument_DateEnd AS Version_SalesDocument_DateEnd
@@ -23,6 +23,7 @@ tVersions.SalesDocument_Abo_SalesDocument_ID AS Contract_SalesDocument_ID
 , tInvoices.SalesDocument_Edit_Status_Dimension_ID AS Invoice_SalesDocument_Edit_Status_Dimension_ID
 FROM terpSalesDocuments tVersions
 JOIN terpSalesDocuments tInvoices ON tInvoices.SalesDocument_Abo_SalesDocument_ID = tVersions.SalesDocument_ID
+JOIN terpSalesDocuments tContracts ON tContracts.SalesDocument_ID = tVersions.SalesDocument_Abo_SalesDocument_ID
 WHERE tInvoices.SalesDocument_Edit_Status_Dimension_ID <> {0}
 AND tInvoices.SalesDocument_BOID IN ({1}, {2})
 AND tVersions.SalesDocument_BOID = {3}",
