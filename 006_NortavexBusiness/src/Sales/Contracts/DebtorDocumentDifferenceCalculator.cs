@@ -110,7 +110,10 @@ namespace Nortavex.Business.Sales.Contracts
             // and is cancelled in full for the rest of the period.
             foreach (var document in documents.Where(document => document.VersionId != invoiceForPeriod.VersionId).ToList())
             {
-                var cancellationDurationInDaysUntilPeriodEnd = Convert.ToInt32((invoiceForPeriod.Period.End - document.Version.StartDate).TotalDays) + 1;
+                var cancellationStart = invoiceForPeriod.Period.Start > document.Version.StartDate
+                    ? invoiceForPeriod.Period.Start
+                    : document.Version.StartDate;
+                var cancellationDurationInDaysUntilPeriodEnd = Convert.ToInt32((invoiceForPeriod.Period.End - cancellationStart).TotalDays) + 1;
                 var cancellation = DocumentDifferenceCalculator.CreateCancellationDifference(document, cancellationDurationInDaysUntilPeriodEnd, versionDurationInDaysUntilPeriodEnd);
                 if (document.DocumentType == ContractDebtorDocumentType.CreditNote)
                 {
