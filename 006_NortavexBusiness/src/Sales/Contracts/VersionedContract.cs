@@ -528,11 +528,11 @@ AND SalesDocumentItem_BOID IN ({string.Join(",", Nortavex.Business.Constants.Sal
                 return null;
             }
 
-            // The valid version is the latest-starting one that has no end date or ends after
-            // today; a version starting in the future can also match.
+            // The valid version is the earliest-starting one that has no end date or ends today or
+            // later: the one valid today, or else the next one to start.
             var currentVersionId = VersionRepository.LoadAllVersions(ID)
-                 .Where(v => v.EndDate == null || v.EndDate > DateTime.Today)
-                 .OrderByDescending(v => v.StartDate)
+                 .Where(v => v.EndDate == null || v.EndDate >= DateTime.Today)
+                 .OrderBy(v => v.StartDate)
                  .Select(v => v.VersionId)
                  .FirstOrDefault();
 
