@@ -43,9 +43,9 @@ namespace Nortavex.Business.Sales.ItemEmails
                 if (paymentPartReportId != 0L)
                 {
                     // The slip is attached separately only when the binder's appended report list
-                    // exists and does not contain the default report; when that list is null the
+                    // exists and does not contain the payment slip report; when that list is null the
                     // comparison is null, not false, so no slip is added.
-                    if (engine.ActiveReportReportBinder.AppendReportIds?.Contains(defaultReportID) == false)
+                    if (engine.ActiveReportReportBinder.AppendReportIds?.Contains(paymentPartReportId) == false)
                     {
                         // Same name with the PDF extension replaced, e.g. "Notice 12.pdf" becomes
                         // "Notice 12QR.pdf"; if the extension constant is not found, the same path
