@@ -120,6 +120,7 @@ namespace Nortavex.Business.Sales.Projects
             int projectInvoiceLines = 0;
             foreach (GeneratedInvoicesStruct invoice in generatedInvoices)
             {
+                projectInvoiceLines = 0;
                 foreach (KeyValuePair<long, List<BusinessItem>> pr in invoice.invoiceLinesByProjectTask)
                 {
                     foreach (BusinessItem invItem in pr.Value)
@@ -132,8 +133,8 @@ namespace Nortavex.Business.Sales.Projects
                 {
                     invoice.inv.CloseToDBScript(invoice.dbs);
                 }
-                // The counter is never reset between invoices. Once the first invoice has lines,
-                // every later invoice is queued as well.
+                // The counter is reset for each invoice, so only an invoice with lines of its own
+                // is queued.
                 if (projectInvoiceLines > 0)
                 {
                     m_dbs.AddScript(invoice.dbs);
