@@ -35,27 +35,9 @@ namespace Nortavex.Business.Sales.Rental
 		{
 			int numberOfPauseDays = 0;
 
-			foreach (var pauseInterval in PauseIntervals)
+			foreach (var pauseInterval in PauseIntervals.Where(x => !x.IsEmpty))
 			{
-				if (pauseInterval.IsEmpty)
-				{
-					continue;
-				}
-
-				var startDate = pauseInterval.Start.Max(RentalInterval.Start);
-				if (startDate.TimeOfDay != TimeSpan.Zero)
-				{
-					startDate = startDate.Date.AddDays(1);
-				}
-
-				var endDate = RentalInterval.End.Min(pauseInterval.End);
-				endDate = endDate.Date.AddDays(-1);
-				// Caps the count at toDate so days past it are not subtracted.
-				if (toDate.Date < endDate.Date)
-				{
-					endDate = toDate.Date;
-				}
-
+				var (startDate, endDate) = GetPauseDays(pauseInterval, toDate);
 				if (startDate > endDate)
 				{
 					continue;
@@ -65,6 +47,25 @@ namespace Nortavex.Business.Sales.Rental
 			}
 
 			return numberOfPauseDays;
+		}
+
+		private (DateTime Start, DateTime End) GetPauseDays(DateTimeInterval pauseInterval, DateTime toDate)
+		{
+			var startDate = pauseInterval.Start.Max(RentalInterval.Start);
+			if (startDate.TimeOfDay != TimeSpan.Zero)
+			{
+				startDate = startDate.Date.AddDays(1);
+			}
+
+			var endDate = RentalInterval.End.Min(pauseInterval.End);
+			endDate = endDate.Date.AddDays(-1);
+			// Caps the count at toDate so days past it are not subtracted.
+			if (toDate.Date < endDate.Date)
+			{
+				endDate = toDate.Date;
+			}
+
+			return (startDate, endDate);
 		}
 		/// <summary>
 		/// Without a calendar no holidays are subtracted. Holidays that fall on a weekend are
@@ -93,11 +94,26 @@ namespace Nortavex.Business.Sales.Rental
 
 		/// <summary>
 		/// Billable days are the work days from the rental start to toDate, minus holidays and
-		/// pause days in that range.
+		/// pause days in that range. A holiday inside a pause is subtracted only once.
 		/// </summary>
 		public int GetNumberOfWorkDaysToDate(DateTime toDate) =>
 			RentalInterval.Start.GetNumberOfWorkDays(toDate) -
 			GetNumberOfHolidaysToDate(toDate) -
-			GetNumberOfPauseDaysToDate(toDate);
+			GetNumberOfPauseDaysToDate(toDate) +
+			GetNumberOfHolidaysInPausesToDate(toDate);
+
+		private int GetNumberOfHolidaysInPausesToDate(DateTime toDate)
+		{
+			if (employeeCalendar == null)
+			{
+				return 0;
+			}
+
+			return employeeCalendar
+				.GetHolidays(RentalInterval.Start, toDate)
+				.Where(x => !x.Start.IsWeekEnd())
+				.Count(x => PauseIntervals.Where(p => !p.IsEmpty).Select(p => GetPauseDays(p, toDate))
+					.Any(p => x.Start.Date >= p.Start.Date && x.Start.Date <= p.End));
+		}
 	}
 }
