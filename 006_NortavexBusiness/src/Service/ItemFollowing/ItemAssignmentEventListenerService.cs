@@ -226,7 +226,8 @@ FROM terpUserItemAssignmentSubscriptions";
                 return;
             }
 
-            processedUsers = new HashSet<long>();
+            // Users followed above are still assigned, so they stay in the set and are not unfollowed.
+            processedUsers = new HashSet<long>(processedUsers);
 
             foreach (var subscription in removedAssignmentSubscriptions)
             {
