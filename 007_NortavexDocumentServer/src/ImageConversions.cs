@@ -91,7 +91,10 @@ namespace Nortavex.DocumentServer
 								continue;
 							}
 
-							OutputImage.SaveAdd(new Bitmap(image), EncoderParamsAdd);
+							using (var pageCopy = new Bitmap(image))
+							{
+								OutputImage.SaveAdd(pageCopy, EncoderParamsAdd);
+							}
 						}
 					}
 					finally
