@@ -101,8 +101,9 @@ namespace Nortavex.DocumentServer
                                 break;
                             case "font-size":
                                 // All non-digit characters are removed, so "12px" gives 12 and
-                                // "10.5pt" gives 105; a value with no digits throws.
-                                style.FontSize = Convert.ToSingle(Regex.Replace(property.Groups["value"].Value, "[^\\d]+", ""));
+                                // "10.5pt" gives 105; a value with no digits keeps the default size.
+                                var fontSizeDigits = Regex.Replace(property.Groups["value"].Value, "[^\\d]+", "");
+                                if (fontSizeDigits.Length > 0) style.FontSize = Convert.ToSingle(fontSizeDigits);
                                 break;
                             case "color":
                                 if (!property.Groups["rgb"].Value.Equals(string.Empty))
@@ -151,7 +152,8 @@ namespace Nortavex.DocumentServer
                                 break;
                             case "text-indent":
                                 // Signs and units are dropped, so "-20px" gives 20.
-                                style.TextIndent = Convert.ToInt32(Regex.Replace(property.Groups["value"].Value, "[^\\d]+", ""));
+                                var textIndentDigits = Regex.Replace(property.Groups["value"].Value, "[^\\d]+", "");
+                                if (textIndentDigits.Length > 0) style.TextIndent = Convert.ToInt32(textIndentDigits);
                                 break;
                         }
                     }
