@@ -105,9 +105,21 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
             {
                 // Both temporary files are removed whether the step succeeded or failed. The
                 // long-running action is always marked as finished afterwards.
-                DeleteTemporaryFile(localPdfFilePath);
-                DeleteTemporaryFile(localCopyPdfFilePath);
-                executionParameters.OnLongTermActionFinished?.Invoke();
+                try
+                {
+                    DeleteTemporaryFile(localPdfFilePath);
+                }
+                finally
+                {
+                    try
+                    {
+                        DeleteTemporaryFile(localCopyPdfFilePath);
+                    }
+                    finally
+                    {
+                        executionParameters.OnLongTermActionFinished?.Invoke();
+                    }
+                }
             }
         }
 
