@@ -67,7 +67,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
             // The attachment's UniqueId links the new document to its source. The returned id is
             // used to open the new item's form.
             var itemUniqueId = await ContainerFactory.GetItem<IDocumentService>()
-                .SaveAttachmentAsDocumentAsync(createDocumentParameters, document.UniqueId).ConfigureAwait(false);
+                .SaveAttachmentAsDocumentAsync(createDocumentParameters, document.UniqueId).ConfigureAwait(true);
             ContainerFactory.GetItem<IControlDataProviderFactory>()
                 .GetControlDataProvider(Constants.DocumentManagement.Objects.Document.Guid, itemUniqueId.Id).ShowForm(false);
         }
