@@ -33,7 +33,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 
         public override async Task Execute(CommandExecutionParameters executionParameters)
         {
-            var emailId = await client.ApiV1PrimeDocumentCreateEmailWithDocumentAsync(new CreateEmailWithDocumentCommand() { DocumentId = (int)documentModel.Id }, executionParameters.CancellationToken).ConfigureAwait(false);
+            var emailId = await client.ApiV1PrimeDocumentCreateEmailWithDocumentAsync(new CreateEmailWithDocumentCommand() { DocumentId = (int)documentModel.Id }, executionParameters.CancellationToken).ConfigureAwait(true);
             portal.OpenItem(emailId.ToString()).Show();
         }
     }
