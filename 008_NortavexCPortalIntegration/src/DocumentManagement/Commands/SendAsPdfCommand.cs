@@ -34,7 +34,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
 
         public override async Task Execute(CommandExecutionParameters executionParameters)
         {
-            var emailId = await client.ApiV1PrimeDocumentCreateEmailWithPdfAsync(new CreateEmailWithPdfCommand { DocumentId = (int)documentModel.Id }, executionParameters.CancellationToken).ConfigureAwait(false);
+            var emailId = await client.ApiV1PrimeDocumentCreateEmailWithPdfAsync(new CreateEmailWithPdfCommand { DocumentId = (int)documentModel.Id }, executionParameters.CancellationToken).ConfigureAwait(true);
             portal.OpenItem(emailId.ToString()).Show();
         }
     }
