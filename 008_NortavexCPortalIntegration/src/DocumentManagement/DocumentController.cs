@@ -205,6 +205,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
 
             var form = new BW2Form(this, this.model.BusinessItem);
             this.Host = form.MainHost;
+            this.isHiding = false;
 
             Host.ControlEvent += Host_ControlEvent;
 
@@ -224,6 +225,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             }
 
             Host.ToolBar.Click += ToolBar_Click;
+            this.Menus["Item"].OnClick -= this.OnMenuItemClickInternal;
             this.Menus["Item"].OnClick += this.OnMenuItemClickInternal;
 
             foreach (var command in model.GetCommands())
@@ -451,6 +453,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             // and does not write settings or close again.
             this.isHiding = true;
             this.Host.HideForm();
+            this.model.BusinessItem.PropertyChanged -= this.BusinessItem_PropertyChanged;
             this.Host = null;
         }
 
