@@ -531,7 +531,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
 
                     try
                     {
-                        await action(localPath, cancellationToken).ConfigureAwait(false);
+                        await action(localPath, cancellationToken).ConfigureAwait(true);
                     }
                     catch (Exception e)
                     {
