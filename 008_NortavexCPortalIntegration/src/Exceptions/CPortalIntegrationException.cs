@@ -47,7 +47,7 @@ namespace Nortavex.CPortalIntegration.Exceptions
                         List<string> details = problemDetails.Errors.Values.SelectMany(x => x).ToList();
 						detail = string.Join(Environment.NewLine, details);
                     }
-                    return new CPortalIntegrationException(detail ?? problemDetails.Title)
+                    return new CPortalIntegrationException(String.IsNullOrEmpty(detail) ? problemDetails.Title : detail)
                     { CPortalExceptionType = problemDetails.Type };
                 }
             }
