@@ -23,6 +23,7 @@ namespace Nortavex.Workflows.Actions
 			children = new Collection<Activity>();
 			variables = new Collection<Variable>();
 			currentIndex = new Variable<int>();
+			outerDbs = new Variable<bool>();
 		}
 
 		[Browsable(false)]
@@ -42,6 +43,7 @@ namespace Nortavex.Workflows.Actions
 			base.CacheMetadata(metadata);
 
 			metadata.AddImplementationVariable(currentIndex);
+			metadata.AddImplementationVariable(outerDbs);
 			metadata.SetVariablesCollection(variables);
 			metadata.SetChildrenCollection(Activities);
 		}
@@ -50,17 +52,15 @@ namespace Nortavex.Workflows.Actions
 		{
 			// A non-null Dbs means an outer scope owns the batch, so this scope neither executes
 			// nor disposes it.
-			isOuterDbs = Dbs.Get(context) != null;
+			bool isOuter = Dbs.Get(context) != null;
+			outerDbs.Set(context, isOuter);
 
-			if (isOuterDbs) {
-				dbsObj = (DBScript)Dbs.Get(context);
-			}
-			else {
-				dbsObj = OblaTec.BW2Browser.Portal.CurrentInstance.CreateDBScript();
+			if (!isOuter) {
+				DBScript dbs = OblaTec.BW2Browser.Portal.CurrentInstance.CreateDBScript();
 				// Only a batch created here is set to commit all transactions and is later
 				// executed, disposed and cleared from Dbs.
-				dbsObj.AddCommitAllTransactionsOnExecute();
-				Dbs.Set(context, dbsObj);
+				dbs.AddCommitAllTransactionsOnExecute();
+				Dbs.Set(context, dbs);
 			}
 			InternalExecute(context, null);
 		}
@@ -73,10 +73,11 @@ namespace Nortavex.Workflows.Actions
 
 			if (index == Activities.Count) {
 
-				if (!isOuterDbs) {
-					dbsObj.Execute();
+				if (!outerDbs.Get(context)) {
+					DBScript dbs = (DBScript)Dbs.Get(context);
+					dbs.Execute();
 
-					dbsObj.Dispose();
+					dbs.Dispose();
 
 					Dbs.Set(context, null);
 				}
@@ -97,8 +98,7 @@ namespace Nortavex.Workflows.Actions
 		Collection<Activity> children;
 		Collection<Variable> variables;
 		Variable<int> currentIndex;
+		Variable<bool> outerDbs;
 		CompletionCallback onChildComplete;
-		private DBScript dbsObj;
-		private bool isOuterDbs;
 	}
 }
