@@ -282,6 +282,11 @@ namespace Nortavex.Workflows.Controls.WorkflowActivity
                         // when the XAML changed after the instance ran.
                         _wd.DebugManagerView.CurrentLocation = wfElementToSourceLocationMap[activityIdToWfElementMap[act]];
                     }
+                    if (update == true)
+                    {
+                        _grid.Children.Clear();
+                        _grid.ColumnDefinitions.Clear();
+                    }
                     // First column - Visual aspect of the activity
                     ColumnDefinition c = new ColumnDefinition();
                     // Canvas takes three quarters of the width against one star for the variables
@@ -401,9 +406,11 @@ namespace Nortavex.Workflows.Controls.WorkflowActivity
             var appenum = WorkflowInspectionServices.GetActivities(runtimeInstance).GetEnumerator();
             do
             {
-                // The MoveNext result is ignored; if no activity from that namespace exists,
-                // Current becomes null and the loop throws.
-                appenum.MoveNext();
+                // If no activity from that namespace exists, the workflow root itself is used.
+                if (!appenum.MoveNext())
+                {
+                    return runtimeInstance;
+                }
             }
             while (appenum.Current.GetType().Namespace != "System.Activities.Statements");
 
