@@ -131,7 +131,7 @@ namespace Nortavex.Workflows
 
         public Activity GetActivityFromXml(string xaml)
         {
-            var xmlutf8 = new MemoryStream(Encoding.Default.GetBytes(xaml));
+            var xmlutf8 = new MemoryStream(Encoding.UTF8.GetBytes(xaml));
 
             var settings = new XamlXmlReaderSettings();
             var reader = new XamlXmlReader(xmlutf8, settings);
@@ -199,8 +199,9 @@ namespace Nortavex.Workflows
                     using (BinaryWriter writer = new BinaryWriter(stream, Encoding.UTF8))
                     {
                         writer.Write(controller.AdditionalInfo.ToString());
-                        foreach (String stateGuid in stateTransitions[controller])
-                            writer.Write(stateGuid);
+                        if (stateTransitions.ContainsKey(controller))
+                            foreach (String stateGuid in stateTransitions[controller])
+                                writer.Write(stateGuid);
 
                         writer.Flush();
                         stream.Seek(0, SeekOrigin.Begin);
@@ -370,7 +371,8 @@ namespace Nortavex.Workflows
 
                   // The entry must be added before ConfigureWorkflowApplication, which throws when
                   // the id is missing. Add throws if the id is already present.
-                  WorkflowInstances.Add(wfApp.Id, workflowInstance);
+                  lock (WorkflowInstances)
+                     WorkflowInstances.Add(wfApp.Id, workflowInstance);
                   ConfigureWorkflowApplication(wfApp.Id);
                   wfApp.Run();
                }
@@ -435,7 +437,8 @@ namespace Nortavex.Workflows
             else
                 workflowInstance = new WorkflowInstanceData(workflowInstanceTable, rowIndex, dbs, syncObj, rollBackOnError);
             workflowInstance.InstanceIsCompletedeventHandler += instanceIsCompletedHandler;
-            WorkflowInstances.Add(workflowInstanceGuid, workflowInstance);
+            lock (WorkflowInstances)
+                WorkflowInstances.Add(workflowInstanceGuid, workflowInstance);
 
             WorkflowApplicationInstance wfInstanceLoaded = WorkflowApplication.GetInstance(workflowInstanceGuid, storeInstance);
             // Passing the stored DefinitionIdentity lets Load accept the persisted instance; the
@@ -722,10 +725,13 @@ namespace Nortavex.Workflows
             //We should call all close events
             WorkflowInstances[instanceGuid].OnInstanceComplete();
 
-            WorkflowInstances.Remove(instanceGuid);
+            lock (WorkflowInstances)
+            {
+                WorkflowInstances.Remove(instanceGuid);
 
-            if (WorkflowInstances.Count == 0 && unloadAllEvent != null)
-                unloadAllEvent.Set();
+                if (WorkflowInstances.Count == 0 && unloadAllEvent != null)
+                    unloadAllEvent.Set();
+            }
         }
 
         /// <summary>
