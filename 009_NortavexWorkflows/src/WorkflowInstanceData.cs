@@ -392,6 +392,7 @@ namespace Nortavex.Workflows
                         // no outer dbs - direct execution of local ones
                         m_LocalDbs.Execute();
                         m_LocalDbs.Dispose();
+                        m_LocalDbs = null;
                     }
                     else
                     {
@@ -413,6 +414,7 @@ namespace Nortavex.Workflows
                 if (m_LocalDbs != null)
                 {
                     m_LocalDbs.Dispose();
+                    m_LocalDbs = null;
                 }
                 throw x;
             }
