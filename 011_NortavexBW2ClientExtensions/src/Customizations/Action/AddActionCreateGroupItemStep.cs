@@ -74,9 +74,24 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action {
                         valuesToSet.Remove(propertyName);
                 }
             }
+
+            foreach (string memberGuid in groupMemberGuids) {
+                if (!valuesToSet.Any())
+                    break;
+
+                if (!bi.Portal.ConfigurationInfo.BusinessObjectInfos.Exists(memberGuid))
+                    continue;
+
+                BusinessObjectInfo memberInfo = bi.Portal.ConfigurationInfo.BusinessObjectInfos[memberGuid];
+
+                foreach (string propertyName in valuesToSet.ToList()) {
+                    if (memberInfo.PropertyInfos.KeyExists(propertyName))
+                        valuesToSet.Remove(propertyName);
+                }
+            }
             
-            // A shared property that none of the named members has makes the step inapplicable.
-            // With no named members, any shared value leaves the set non-empty.
+            // A shared property that none of the group members has makes the step inapplicable.
+            // Group members are checked even when no member-specific values are given.
             if (valuesToSet.Any())
                 return false;
                 
