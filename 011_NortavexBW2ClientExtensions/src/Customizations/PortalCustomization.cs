@@ -59,13 +59,16 @@ namespace Nortavex.BW2Client.Extensions.Customizations
                                     args.Message));
                             }));
                     }
-                    else if (stepGroup.Single() is IBusinessItemCustomizationStep biStep)
+                    else if (firstStep is IBusinessItemCustomizationStep)
                     {
-                        results.Add(ApplyToBusinessItem(biStep, args =>
+                        foreach (var biStep in stepGroup.Cast<IBusinessItemCustomizationStep>())
                         {
-                            backgroundProcess.OnProgressChanged(new ProgressEventArgs(processedSteps, totalSteps,
-                                args.Message));
-                        }));
+                            results.Add(ApplyToBusinessItem(biStep, args =>
+                            {
+                                backgroundProcess.OnProgressChanged(new ProgressEventArgs(processedSteps, totalSteps,
+                                    args.Message));
+                            }));
+                        }
                     }
                     else
                     {
