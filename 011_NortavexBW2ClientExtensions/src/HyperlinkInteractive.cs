@@ -229,7 +229,10 @@ namespace Nortavex.BW2Client.Extensions
                     return false;
                 }
 
-                info = factory(businessItem);
+                var changed = factory(businessItem);
+                info.LinkValue = changed.LinkValue;
+                info.Text = changed.Text;
+                info.Tooltip = changed.Tooltip;
 
                 return true;
             }
