@@ -55,6 +55,9 @@ namespace Nortavex.BW2Client.Extensions.ImportSolution
             // The SQL reads this XML through the path ArrayOfRoleSecurityData/RoleSecurityData, so
             // renaming the data type or its properties breaks the import.
             var source2 = XmlSerializationExtensions.Serialize(data, true);
+            // SQL Server refuses a utf-8 declaration in the Unicode literal N'{0}', so the XML goes
+            // in without its declaration.
+            source2 = source2.Substring(source2.IndexOf("?>") + 2);
 
             // Order matters: the first merge only adds tbw2Items rows for pairs that have no
             // settings row yet, and its output appends them to #TargetTable so the update step
@@ -63,7 +66,7 @@ namespace Nortavex.BW2Client.Extensions.ImportSolution
             // final merge removes their settings row. Source rows whose role or group guid has no
             // item are dropped by the inner joins.
             string template = @"
-declare @xmlData xml = cast('{0}' as xml);
+declare @xmlData xml = cast(N'{0}' as xml);
 declare @solutionGuid varchar(36) = '{1}';
 declare @sessionId int = {2};
 declare @BOId int = {3};
@@ -78,15 +81,15 @@ select
 	RoleGuid = upper(x.value('RoleGuid[1]', 'varchar(36)')),
 	SecurityGroupGuid = upper(x.value('SecurityGroupGuid[1]', 'varchar(36)')),
 	AllowCreate = x.value('AllowCreate[1]', 'bit'),
-	AllowCreateCondition = nullif(x.value('AllowCreateCondition[1]', 'varchar(max)'), ''),
+	AllowCreateCondition = nullif(x.value('AllowCreateCondition[1]', 'nvarchar(max)'), ''),
 	AllowRead = x.value('AllowRead[1]', 'bit'),
-	AllowReadCondition = nullif(x.value('AllowReadCondition[1]', 'varchar(max)'), ''),
+	AllowReadCondition = nullif(x.value('AllowReadCondition[1]', 'nvarchar(max)'), ''),
 	AllowExport = x.value('AllowExport[1]', 'bit'),
-	AllowExportCondition = nullif(x.value('AllowExportCondition[1]', 'varchar(max)'), ''),
+	AllowExportCondition = nullif(x.value('AllowExportCondition[1]', 'nvarchar(max)'), ''),
 	AllowEdit = x.value('AllowEdit[1]', 'bit'),
-	AllowEditCondition = nullif(x.value('AllowEditCondition[1]', 'varchar(max)'), ''),
+	AllowEditCondition = nullif(x.value('AllowEditCondition[1]', 'nvarchar(max)'), ''),
 	AllowDelete = x.value('AllowDelete[1]', 'bit'),
-	AllowDeleteCondition = nullif(x.value('AllowDeleteCondition[1]', 'varchar(max)'), '')
+	AllowDeleteCondition = nullif(x.value('AllowDeleteCondition[1]', 'nvarchar(max)'), '')
 into #SourceTable
 from @xmlData.nodes('ArrayOfRoleSecurityData/RoleSecurityData') f(x)
 
