@@ -36,9 +36,8 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
             // A non-empty path that does not resolve makes GetLinkedHost return null, and the next
             // line then throws.
             MenuActionsBaseLinkedHostInfo group = path.IsEmpty() ? GetGroup(context, menuItem) : GetLinkedHost(context.Pages, path);
-            // The duplicate check uses Key, but the link is added under FullKey. When the two
-            // differ, a second call can reach Add and throw on a duplicate key.
-            if (group.Links.ContainsKey(menuItem.Key)) return; // we don't need recreate items
+            // The duplicate check and the Add both use FullKey, so a repeat call is skipped.
+            if (group.Links.ContainsKey(menuItem.FullKey)) return; // we don't need recreate items
             var action = new MenuActionsButtonInfo
             {
                 MenuItemFullKey = menuItem.FullKey,
@@ -56,7 +55,7 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
                         // have been replaced since mapping.
                         var actualDropDown = context.Provider.GetActual(dropDownItem) as DropDownButtonMenuItem;
                         actualDropDown.SelectedItem = menuItem;
-                        actualItem = dropDownItem;
+                        actualItem = actualDropDown;
                     }
                     else
                     {
@@ -100,7 +99,7 @@ namespace Nortavex.BW2Client.Extensions.MenuActions
                     {
                         var actualDropDown = context.Provider.GetActual(dropDownItem) as DropDownButtonMenuItem;
                         actualDropDown.SelectedItem = menuItem;
-                        actualItem = dropDownItem;
+                        actualItem = actualDropDown;
                     }
                     else
                     {
