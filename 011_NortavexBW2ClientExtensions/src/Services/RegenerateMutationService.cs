@@ -71,17 +71,17 @@ FROM tbw2Mutations
 WHERE
 Mutation_Type <> 2
 AND NOT EXISTS (SELECT Item_ID FROM tbw2Items WHERE Item_ID = Mutation_Item_ID)");
-                // If a type list is empty this becomes "IN ()", which SQL Server rejects, so the
-                // scan needs at least one type of each kind.
+                // An empty type list is written as "IN (NULL)", which matches no row, so its
+                // count is 0.
                 dbs.AddSelect("mutationBoidCount", $@"
 SELECT COUNT(*) cnt
 FROM tbw2Items
-WHERE Item_BOID IN ({string.Join(", ", boids)})
+WHERE Item_BOID IN ({(boids.Count > 0 ? string.Join(", ", boids) : "NULL")})
 AND NOT EXISTS (SELECT Mutation_ID FROM tbw2Mutations WHERE Mutation_Item_ID = Item_ID AND Mutation_Item_BOID <> 0)");
                 dbs.AddSelect("mutationBoidsCacheRelevantCount", $@"
 SELECT COUNT(*) cnt
 FROM tbw2Items
-WHERE Item_BOID IN ({string.Join(", ", boidsCacheRelevant)})
+WHERE Item_BOID IN ({(boidsCacheRelevant.Count > 0 ? string.Join(", ", boidsCacheRelevant) : "NULL")})
 AND NOT EXISTS (SELECT Mutation_ID FROM tbw2Mutations WHERE Mutation_Item_ID = Item_ID AND Mutation_Item_BOID <> 0)");
                 dbs.AddSelect("deletedItemsCount", $@"
 SELECT COUNT(*) cnt
