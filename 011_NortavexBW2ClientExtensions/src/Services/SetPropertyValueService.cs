@@ -185,7 +185,7 @@ namespace Nortavex.BW2Client.Extensions.Services
             Action<ProgressEventArgs> progressChange = backgroundProcess.OnProgressChanged;
             // The list is taken in chunks of 50. A batch that throws is logged, and the next batch
             // still runs.
-            while (uniqueIds.Any())
+            while (uniqueIds.Any() && !backgroundProcess.CancellationToken.IsCancellationRequested)
             {
                 var batchUniqueIds = uniqueIds.Take(batchSize);
                 uniqueIds = uniqueIds.Skip(batchSize).ToList();
@@ -271,7 +271,7 @@ namespace Nortavex.BW2Client.Extensions.Services
         private int ProcessBatchViaCPortal(IEnumerable<ItemUniqueId> batchUniqueIds, string propertyName, object value, IBackgroundProcess backgroundProcess, StringBuilder errors, int countProcessed, int countFailed, int countTotal, Action<ProgressEventArgs> progressChange)
         {
             // Each item is saved right away, so a cancel keeps the items already saved. The outer
-            // loop still starts the remaining batches.
+            // loop then starts no further batches.
             foreach (var uniqueId in batchUniqueIds)
             {
                 var controller = Nortavex.ContainerFactory.GetItem<IControlDataProviderFactory>().GetControlDataProvider(
