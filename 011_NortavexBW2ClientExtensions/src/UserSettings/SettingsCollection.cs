@@ -30,7 +30,7 @@ namespace Nortavex.BW2Client.Extensions.UserSettings
         {
             // Keys are matched case-insensitively; SetValue also lowercases them before storing.
             items = new Dictionary<string, byte[]>(StringComparer.OrdinalIgnoreCase);
-            changedItemKeys = new HashSet<string>();
+            changedItemKeys = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
         }
 
         /// <summary>
@@ -93,8 +93,8 @@ namespace Nortavex.BW2Client.Extensions.UserSettings
             if (value == null)
                 throw new ArgumentNullException("value");
 
-            // Lowercasing makes ChangedItems match reliably, because the HashSet of changed keys
-            // compares with case.
+            // New keys are stored lowercased; the HashSet of changed keys compares without case,
+            // like the dictionary.
             key = key.ToLower(CultureInfo.InvariantCulture);
             byte[] oldValue;
             if (items.TryGetValue(key, out oldValue))
@@ -186,8 +186,8 @@ namespace Nortavex.BW2Client.Extensions.UserSettings
         public int GetIntegerOrDefault(string key, int defaultValue)
         {
             int optionInt = GetInteger(key);
-            // A stored 0 cannot be told apart from a missing key, so it also returns defaultValue.
-            if (optionInt != default(int))
+            // Only a missing key returns defaultValue; a stored 0 is returned as is.
+            if (KeyExists(key))
             {
                 return optionInt;
             }
