@@ -113,11 +113,6 @@ namespace Nortavex.BW2Client.Extensions.UserSettings.Storage
 				return;
 			}
 
-			if (deletedItems.Contains(settingsBusinessObject))
-			{
-				deletedItems.Remove(settingsBusinessObject);
-			}
-
 			if (!changedItems.Contains(settingsBusinessObject))
 			{
 				changedItems.Add(settingsBusinessObject);
@@ -155,12 +150,12 @@ namespace Nortavex.BW2Client.Extensions.UserSettings.Storage
 
 		public void ReplaceAll(IUserSettingsStorage sourceStorage)
 		{
-			foreach (var value in sourceStorage.ReadAll())
-			{
-				Write(value.SettingsCollection, value.SettingsBusinessObject);
-			}
-
-			Save();
+			// The inner storage writes only changed items, so it replaces its entries itself; the
+			// cached values and queued changes are dropped, and later reads load the new values.
+			deletedItems = new List<UserSettingsBusinessObject>();
+			changedItems = new List<UserSettingsBusinessObject>();
+			settings = new Dictionary<UserSettingsBusinessObject, SettingsCollection>();
+			innerStorage.ReplaceAll(sourceStorage);
 		}
 
 		/// <summary>
