@@ -10,6 +10,7 @@ namespace Nortavex.Previews.Models
     [XmlInclude(typeof(OpenItemActionInfo))]
     [XmlInclude(typeof(CreateItemActionInfo))]
     [XmlInclude(typeof(InvokeDefaultItemActionInfo))]
+    [XmlInclude(typeof(DeleteItemActionInfo))]
     public abstract class ActionInfo
     {
         public string EventName { get; set; }
