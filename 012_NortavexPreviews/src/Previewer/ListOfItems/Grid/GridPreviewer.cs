@@ -348,7 +348,7 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
                 // as "NULL".
                 if (column.DataType == typeof(byte[]))
                 {
-                    var value = (byte[])row[j];
+                    var value = row[j] as byte[];
                     if (value == null)
                     {
                         properties.Add(name, "NULL");
@@ -779,17 +779,17 @@ namespace Nortavex.Previews.Previewer.ListOfItems.Grid
         {
             // Full text
             var fullTextSearch = ContainerFactory.GetItem<IFullTextSearch>();
-            // This dereferences ViewType.MenuActions, so custom SQL with a search or filter
-            // requires MenuActions to be configured. The group ID is used when the type GUID names
-            // a group; otherwise the single object's ID is used.
-            var groupGuid = DataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(ViewType.MenuActions.ItemTypeGuid)
-                ? DataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos[ViewType.MenuActions.ItemTypeGuid].ID
-                : DataProvider.Portal.ConfigurationInfo.BusinessObjectInfos[ViewType.MenuActions.ItemTypeGuid].ID;
-
             // The source WHERE section is always the first term, even when it is empty.
             var wheres = new List<string> { source.WhereSQLSection };
             if (!StringExtensions.IsEmpty(userFilter))
             {
+                // This dereferences ViewType.MenuActions, so custom SQL with a search requires
+                // MenuActions to be configured. The group ID is used when the type GUID names
+                // a group; otherwise the single object's ID is used.
+                var groupGuid = DataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(ViewType.MenuActions.ItemTypeGuid)
+                    ? DataProvider.Portal.ConfigurationInfo.BusinessObjectGroupInfos[ViewType.MenuActions.ItemTypeGuid].ID
+                    : DataProvider.Portal.ConfigurationInfo.BusinessObjectInfos[ViewType.MenuActions.ItemTypeGuid].ID;
+
                 // The full-text condition is added as one more AND term next to the source WHERE
                 // section.
                 wheres.Add(fullTextSearch.GetFulltextSearchSQL(userFilter, groupGuid, ViewType.RowKeyFieldName));
