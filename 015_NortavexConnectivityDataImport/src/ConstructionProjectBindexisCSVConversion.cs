@@ -307,8 +307,8 @@ namespace Nortavex.Connectivity.DataImport
 					numericId = HashString(addressIdValue);
 				}
 
-				// the address ID is shifted by the hash of the last name to form the contact ID
-				numericId = numericId << 4 + HashString(lastName);
+				// the address ID is shifted and the hash of the last name added to form the contact ID
+				numericId = (numericId << 4) + HashString(lastName);
 
 				project.Add(new XElement("contactrole",
 					new XAttribute("company_id", addressIdValue),
