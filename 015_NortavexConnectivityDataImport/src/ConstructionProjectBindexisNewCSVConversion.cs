@@ -219,7 +219,8 @@ namespace Nortavex.Connectivity.DataImport {
                 int position = cost.IndexOf(value, StringComparison.CurrentCultureIgnoreCase);
                 cost = position < 0 ? cost : cost.Remove(position, value.Length);
 
-                decimal result = Decimal.Parse(cost);
+                decimal result = Decimal.Parse(cost, System.Globalization.NumberStyles.Number,
+                    System.Globalization.CultureInfo.InvariantCulture);
 
                 result *= 1000000;
 
