@@ -194,9 +194,9 @@ namespace Nortavex.Connectivity.DataImport
                     project.Add(new XAttribute("wo_ext_cost_to", GetCostValue(m_Items[74])));
                     project.Add(new XAttribute("structures", m_Items[75]));
                     project.Add(new XAttribute("apartments", m_Items[76]));
-                    // storeys takes column 77 and storeysbelow takes column 78.
-                    project.Add(new XAttribute("storeys", m_Items[77]));
-                    project.Add(new XAttribute("storeysbelow", m_Items[78]));
+                    // storeys takes column 78 and storeysbelow takes column 77.
+                    project.Add(new XAttribute("storeys", m_Items[78]));
+                    project.Add(new XAttribute("storeysbelow", m_Items[77]));
                     project.Add(new XAttribute("parkingspaces", m_Items[79]));
                     project.Add(new XAttribute("sitearea", m_Items[82]));
                     project.Add(new XAttribute("volume", m_Items[83]));
@@ -245,8 +245,8 @@ namespace Nortavex.Connectivity.DataImport
 
 					//developers
 					startindex=1;
-					// These are the first column of each developer block. Each block holds 17
-					// fields at offsets 0 to 16, plus the contact person at offset 17, so the
+					// These are the first column of each developer block. Each block holds 16
+					// fields at offsets 0 to 15, plus the contact person at offset 16, and the
 					// blocks sit 19 columns apart.
 					int[] devstart = {1,20,39};
 					// The role codes are fixed per slot: developer 1 always gets 1010, developer 2
@@ -266,17 +266,17 @@ namespace Nortavex.Connectivity.DataImport
 									new XAttribute("salutation_name", m_Items[devstart[para]+1]),
 									new XAttribute("salutation_lettertext", m_Items[devstart[para]+2]),
 									new XAttribute("name1", (String.IsNullOrEmpty(m_Items[devstart[para]+4])?String.Empty:m_Items[devstart[para]+4]+" ")+m_Items[devstart[para]+3]),
-									new XAttribute("street", m_Items[devstart[para]+6]),
-									new XAttribute("pobox", m_Items[devstart[para]+7]),
-									new XAttribute("postcode", m_Items[devstart[para]+8]),
-									new XAttribute("town", m_Items[devstart[para]+9]),
-									new XAttribute("language_id", m_Items[devstart[para]+10]),
-									new XAttribute("province_name", m_Items[devstart[para]+11]),
-									new XAttribute("phone", m_Items[devstart[para]+12]),
-									new XAttribute("fax", m_Items[devstart[para]+13]),
-									new XAttribute("mobilephone", m_Items[devstart[para]+14]),
-									new XAttribute("email", m_Items[devstart[para]+15]),
-									new XAttribute("website", m_Items[devstart[para]+16])
+									new XAttribute("street", m_Items[devstart[para]+5]),
+									new XAttribute("pobox", m_Items[devstart[para]+6]),
+									new XAttribute("postcode", m_Items[devstart[para]+7]),
+									new XAttribute("town", m_Items[devstart[para]+8]),
+									new XAttribute("language_id", m_Items[devstart[para]+9]),
+									new XAttribute("province_name", m_Items[devstart[para]+10]),
+									new XAttribute("phone", m_Items[devstart[para]+11]),
+									new XAttribute("fax", m_Items[devstart[para]+12]),
+									new XAttribute("mobilephone", m_Items[devstart[para]+13]),
+									new XAttribute("email", m_Items[devstart[para]+14]),
+									new XAttribute("website", m_Items[devstart[para]+15])
 								)
 							));
 						}
@@ -290,11 +290,11 @@ namespace Nortavex.Connectivity.DataImport
 						// A contact is written for any developer slot whose contact text is not
 						// blank. This check does not look at whether the companyrole for that slot
 						// was written above.
-						if (!String.IsNullOrWhiteSpace(m_Items[devstart[para]+17])) {
+						if (!String.IsNullOrWhiteSpace(m_Items[devstart[para]+16])) {
 							// A null separator array splits on any whitespace, and
 							// RemoveEmptyEntries drops runs of blanks. So "Herr  Max Muster" gives
 							// three words.
-							string[] KName = m_Items[devstart[para]+17].Split((char[]) null,StringSplitOptions.RemoveEmptyEntries);
+							string[] KName = m_Items[devstart[para]+16].Split((char[]) null,StringSplitOptions.RemoveEmptyEntries);
 							if (KName != null && KName.Length > 0) {
 								// With two or more words, the first word becomes the salutation
 								// and the rest, joined by single spaces, become the last name.
@@ -330,7 +330,7 @@ namespace Nortavex.Connectivity.DataImport
 										new XAttribute("id", contactId.ToString()),
 										new XAttribute("salutation_name", anrede),
 										new XAttribute("lastname", lastname),
-										new XAttribute("language_id", m_Items[devstart[para]+10])
+										new XAttribute("language_id", m_Items[devstart[para]+9])
 									)
 								));
 							}
