@@ -50,10 +50,13 @@ namespace Nortavex.Connectivity.DataImport
             // "pl__name1/ru__name2".
             foreach (var textLine in caption.Split('/'))
             {
-                // The char array splits on single underscores and drops empty entries, so
-                // "pl__name" gives two texts; a text that itself contains an underscore splits
-                // into more than two, and only the first two are used.
-                var texts = textLine.Split("__".ToArray(), StringSplitOptions.RemoveEmptyEntries);
+                // The split is made at the first double underscore only and drops empty entries, so
+                // "pl__name" gives two texts and a text that itself contains an underscore stays whole.
+                var texts = textLine.Split(new[] { "__" }, 2, StringSplitOptions.RemoveEmptyEntries);
+                if (texts.Length == 0)
+                {
+                    continue;
+                }
                 if (texts.Length == 1)
                 {
                     // A part with no language prefix writes to the caption property of the default
