@@ -303,7 +303,7 @@ namespace Nortavex.Connectivity.DataImport {
                     hash = this.HashString( addressId );
                     }
 
-                hash <<= 4 + this.HashString( lastname );
+                hash = ( hash << 4 ) + this.HashString( lastname );
 
                 project.Add( new XElement( "contactrole",
                         new XAttribute( "company_id", addressId ),
