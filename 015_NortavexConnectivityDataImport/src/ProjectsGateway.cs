@@ -47,7 +47,7 @@ namespace Nortavex.Connectivity.DataImport
 
             // Codes collected in SetProperty are applied here, after the base import has queued
             // the item's own save script.
-            if (m_Projects.Count > 0)
+            if (m_Projects.ContainsKey(bItem.GUID))
             {
                 // A new item has no ID yet, so the WHERE clause uses a resolver expression on the
                 // GUID that the script resolves at run time.
