@@ -40,7 +40,7 @@ namespace Nortavex.Connectivity.DataImport
                 constructionProject.Attribute("startdescr"));
             ImportProperty(bItem.Properties["Baublatt_Construction_EndDateCode"],
                 constructionProject.Attribute("enddescr"));
-            ImportProperty(bItem.Properties["Project_DateStart"], constructionProject.Attribute("startedate"));
+            ImportProperty(bItem.Properties["Project_DateStart"], constructionProject.Attribute("startdate"));
             ImportProperty(bItem.Properties["Project_DateEnd"], constructionProject.Attribute("enddate"));
             ImportCodeNameProperty(bItem, constructionProject, "parish_code", "parish_name",
                 "Baublatt_ConstructionSite_Name2");
