@@ -137,14 +137,15 @@ namespace Nortavex.DigitalSignature.NortavexAisService
                         if (httpClientHandler is null)
                         {
                             // Manual mode makes the handler send the certificate added below.
-                            httpClientHandler = new HttpClientHandler
+                            var handler = new HttpClientHandler
                             {
                                 ClientCertificateOptions = ClientCertificateOption.Manual,
                             };
 
                             // If no certificate matches, col[0] throws, and the catch turns that
                             // into a localized "cannot be loaded" error.
-                            httpClientHandler.ClientCertificates.Add(GetCertificate(thumbprint));
+                            handler.ClientCertificates.Add(GetCertificate(thumbprint));
+                            httpClientHandler = handler;
                         }
                     }
                 }
