@@ -111,41 +111,44 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation
                     yield return ex;
                 }
 
-                // Debtor is used directly below without a null check, so a null Debtor yields
-                // ArgumentNullException here and then throws on the Iban access.
+                // A null Debtor yields ArgumentNullException here, and the debtor checks below
+                // are skipped.
                 foreach (var ex in GetAccountExceptions("Debtor", item.Debtor))
                 {
                     yield return ex;
                 }
 
-                if (string.IsNullOrEmpty(item.Debtor.Iban))
+                if (item.Debtor != null)
                 {
-                    yield return new EmptyPropertyException("Debtor", nameof(item.Debtor.Iban));
-                }
-                else
-                {
-                    var ibanError = GetIbanException(item.Debtor.Iban);
-                    if (ibanError != null)
+                    if (string.IsNullOrEmpty(item.Debtor.Iban))
                     {
-                        yield return ibanError;
+                        yield return new EmptyPropertyException("Debtor", nameof(item.Debtor.Iban));
                     }
-                }
-                
-                // The debtor bank must be given by exactly one of BIC or ClearingNumber. Neither
-                // is reported here, and both are reported just below.
-                if (string.IsNullOrEmpty(item.Debtor.Bic) && string.IsNullOrEmpty(item.Debtor.ClearingNumber))
-                {
-                    yield return new EmptyPropertyException("Debtor", nameof(item.Debtor.Bic));
-                }
+                    else
+                    {
+                        var ibanError = GetIbanException(item.Debtor.Iban);
+                        if (ibanError != null)
+                        {
+                            yield return ibanError;
+                        }
+                    }
+                    
+                    // The debtor bank must be given by exactly one of BIC or ClearingNumber. Neither
+                    // is reported here, and both are reported just below.
+                    if (string.IsNullOrEmpty(item.Debtor.Bic) && string.IsNullOrEmpty(item.Debtor.ClearingNumber))
+                    {
+                        yield return new EmptyPropertyException("Debtor", nameof(item.Debtor.Bic));
+                    }
 
-                if (!string.IsNullOrEmpty(item.Debtor.Bic) && !string.IsNullOrEmpty(item.Debtor.ClearingNumber))
-                {
-                    yield return new ArgumentException("There are two debtor identifiers: by BIC and ClearingNumber!");
+                    if (!string.IsNullOrEmpty(item.Debtor.Bic) && !string.IsNullOrEmpty(item.Debtor.ClearingNumber))
+                    {
+                        yield return new ArgumentException("There are two debtor identifiers: by BIC and ClearingNumber!");
+                    }
+                    
+                    // Collected so the batch can be rejected later if it draws on more than one debtor
+                    // account.
+                    debtorBankAccountIds.Add(item.Debtor.BankAccountId);
                 }
-                
-                // Collected so the batch can be rejected later if it draws on more than one debtor
-                // account.
-                debtorBankAccountIds.Add(item.Debtor.BankAccountId);
 
                 foreach (var ex in GetAccountExceptions("Creditor", item.Creditor))
                 {
@@ -175,7 +178,7 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation
         /// </summary>
         private IEnumerable<Exception> GetDomesticPaymentInNationalCurrencyExceptions(PaymentItemInfo info)
         {
-            if (info.PaymentType != PaymentType.DomesticPaymentInNationalCurrency)
+            if (info.PaymentType != PaymentType.DomesticPaymentInNationalCurrency || info.Creditor == null)
             {
                 yield break;
             }
@@ -248,7 +251,7 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation
         /// </summary>
         private IEnumerable<Exception> GetDomesticPaymentInForeignCurrencyExceptions(PaymentItemInfo info)
         {
-            if (info.PaymentType != PaymentType.DomesticPaymentInForeignCurrency)
+            if (info.PaymentType != PaymentType.DomesticPaymentInForeignCurrency || info.Creditor == null)
             {
                 yield break;
             }
@@ -289,7 +292,7 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation
         /// </summary>
         private IEnumerable<Exception> GetSepaExceptions(PaymentItemInfo info)
         {
-            if (info.PaymentType != PaymentType.Sepa)
+            if (info.PaymentType != PaymentType.Sepa || info.Creditor == null)
             {
                 yield break;
             }
@@ -325,7 +328,7 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation
         /// </summary>
         private IEnumerable<Exception> GetSwiftExceptions(PaymentItemInfo info)
         {
-            if (info.PaymentType != PaymentType.Swift)
+            if (info.PaymentType != PaymentType.Swift || info.Creditor == null)
             {
                 yield break;
             }
@@ -411,7 +414,7 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Validation
         /// </summary>
         private IEnumerable<Exception> GetInstantPaymentExceptions(PaymentItemInfo info)
         {
-            if (info.PaymentType != PaymentType.InstantPayment)
+            if (info.PaymentType != PaymentType.InstantPayment || info.Creditor == null)
             {
                 yield break;
             }
