@@ -129,6 +129,12 @@ namespace Nortavex.Prime.AdminConsole.Views.Home
             // While the check button is disabled (an operation is running, or Exit was chosen from
             // the tray menu), closing goes ahead. Otherwise a known current version turns closing
             // into hiding in the tray.
+            var closingArgs = e as FormClosingEventArgs;
+            if (closingArgs != null && closingArgs.CloseReason == CloseReason.WindowsShutDown)
+            {
+                return;
+            }
+
             e.Cancel = !Model.CurrentVersion.IsEmpty();
             if (!e.Cancel)
             {
