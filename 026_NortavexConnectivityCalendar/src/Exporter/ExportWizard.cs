@@ -96,7 +96,7 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 					var button = default(MessageBoxButton);
 					// The leading 0 keeps the filter valid when the list is empty, and it hides
 					// teams that are already listed so none are added twice.
-					return BrowseMultiSelect(Constants.Organization.Objects.Team.Guid, "Team_ID NOT IN (0 " + string.Join(", ", listedIds) + ")", null, ref button, null);
+					return BrowseMultiSelect(Constants.Organization.Objects.Team.Guid, "Team_ID NOT IN (" + string.Join(", ", new[] { 0L }.Concat(listedIds)) + ")", null, ref button, null);
 				});
 		}
 
@@ -113,7 +113,7 @@ namespace Nortavex.Connectivity.Calendar.Exporter
 				listedIds =>
 				{
 					var button = default(MessageBoxButton);
-					return BrowseMultiSelect(Constants.Organization.Objects.Employee.Guid, "Personnel_ID NOT IN (0 " + string.Join(", ", listedIds) + ")", null, ref button, null);
+					return BrowseMultiSelect(Constants.Organization.Objects.Employee.Guid, "Personnel_ID NOT IN (" + string.Join(", ", new[] { 0L }.Concat(listedIds)) + ")", null, ref button, null);
 				});
 		}
 
