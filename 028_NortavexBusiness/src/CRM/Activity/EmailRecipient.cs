@@ -33,7 +33,7 @@ public class EmailRecipient : IEquatable<EmailRecipient>
             return false;
         }
 
-        return this.RelatedItemUniqueId == other.RelatedItemUniqueId ||
+        return (!this.RelatedItemUniqueId.IsEmpty && this.RelatedItemUniqueId == other.RelatedItemUniqueId) ||
                (this.RelatedItemUniqueId.IsEmpty && other.RelatedItemUniqueId.IsEmpty &&
                !string.IsNullOrEmpty(this.Email) && string.Equals(this.Email, other.Email));
     }
