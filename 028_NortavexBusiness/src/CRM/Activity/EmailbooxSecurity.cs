@@ -6,8 +6,8 @@ using System.Security.Cryptography.X509Certificates;
 public class EmailAccountCertificate
 {
     /// <summary>
-    /// Certificates before the first one with a private key form the chain. That certificate
-    /// becomes the signing certificate and the loop stops there.
+    /// Certificates without a private key form the chain. The one with a private key
+    /// becomes the signing certificate; more than one is rejected.
     /// </summary>
     public EmailAccountCertificate(X509Certificate2Collection certificates)
     {
@@ -21,7 +21,7 @@ public class EmailAccountCertificate
                     throw new ArgumentException("Multiple certificates with a private key");
                 }
                 Certificate = cert;
-                break;
+                continue;
             }
 
             this.TrustedChainCertificates.Add(cert);
