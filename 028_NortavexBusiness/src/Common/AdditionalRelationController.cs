@@ -69,9 +69,14 @@ namespace Nortavex.Business.Common
             // Any existing "NewItem" button is removed first so that repeated calls replace the
             // drop-down instead of adding a second one.
             tg.MenuItem.FindMenuItem("NewItem")?.Remove();
-            var newMenuItem = tg.MenuItem.AddDropDownButton("NewItem", additionalItems.ToArray(), string.Empty);
-            // DropDownItems[0] throws when no entry produced an item, for example when every
+            // No drop-down is added when no entry produced an item, for example when every
             // object was filtered by permission.
+            if (additionalItems.Count == 0)
+            {
+                return;
+            }
+
+            var newMenuItem = tg.MenuItem.AddDropDownButton("NewItem", additionalItems.ToArray(), string.Empty);
             newMenuItem.SelectedItem = newMenuItem.DropDownItems[0];
             newMenuItem.ButtonItem = newMenuItem.SelectedItem;
             tg.ShowTBNew = true;
