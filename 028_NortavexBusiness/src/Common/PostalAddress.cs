@@ -43,6 +43,10 @@ namespace Nortavex.Business.Common
 
             poBoxZip = postalAddress.poBoxZip;
 
+            CountryName = postalAddress.CountryName;
+
+            CountryCode = postalAddress.CountryCode;
+
             // Gives the copy its own recipient object rather than sharing the source's.
             Recipient = new PostalRecipient(postalAddress.Recipient);
         }
