@@ -103,6 +103,7 @@ namespace Nortavex.Business.EmailAccountInfos
             if (m_ReplaceSignatureNeedTemplateReplacement || string.IsNullOrEmpty(LayoutTemplate))
             {
                 m_ReplaceSignatureNeedTemplateReplacement = false;
+                SelectedSignatureId = 0;
                 LayoutTemplate = GetTemplateText(pictures);
             }
 
@@ -130,6 +131,7 @@ namespace Nortavex.Business.EmailAccountInfos
             if (m_ReplaceSignatureNeedTemplateReplacement || string.IsNullOrEmpty(LayoutTemplate))
             {
                 m_ReplaceSignatureNeedTemplateReplacement = false;
+                SelectedSignatureId = 0;
                 LayoutTemplate = GetTemplateText(pictures);
             }
 
