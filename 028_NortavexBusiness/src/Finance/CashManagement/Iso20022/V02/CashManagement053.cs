@@ -52,12 +52,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
                 // fail this cast.
                 if ((BalanceType12Code)bal.Tp.CdOrPrtry.Item == BalanceType12Code.OPBD)
                 {
-                    result.OpeningBalance = bal.Amt.Value;
+                    result.OpeningBalance = bal.CdtDbtInd == CreditDebitCode.DBIT ? -bal.Amt.Value : bal.Amt.Value;
                 }
 
                 if ((BalanceType12Code)bal.Tp.CdOrPrtry.Item == BalanceType12Code.CLBD)
                 {
-                    result.ClosingBalance = bal.Amt.Value;
+                    result.ClosingBalance = bal.CdtDbtInd == CreditDebitCode.DBIT ? -bal.Amt.Value : bal.Amt.Value;
                 }
             }
 
