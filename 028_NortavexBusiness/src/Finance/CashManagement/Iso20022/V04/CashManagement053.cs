@@ -420,7 +420,8 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V04
                 transactionAmountDetails?.Amt,
                 transaction?.AmtDtls?.CntrValAmt?.Amt,
                 transaction?.AmtDtls?.InstdAmt?.Amt,
-                transaction?.AmtDtls?.TxAmt?.Amt
+                transaction?.AmtDtls?.TxAmt?.Amt,
+                transaction == null ? reportEntry.Amt : null
             }
             .Where(x => x != null);
 
