@@ -381,7 +381,8 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V08
 			// Fallback when no stated rate matches: the rate is derived from two amounts in the
 			// account and transaction currencies.
 			var amountCandidates = new[] { transaction?.Amt, transactionAmountDetails?.Amt, transaction?.AmtDtls?.CntrValAmt?.Amt,
-				transaction?.AmtDtls?.InstdAmt?.Amt, transaction?.AmtDtls?.TxAmt?.Amt }.Where(x => x != null);
+				transaction?.AmtDtls?.InstdAmt?.Amt, transaction?.AmtDtls?.TxAmt?.Amt,
+				transaction == null ? reportEntry?.Amt : null }.Where(x => x != null);
 
 			return CalculateExchangeRateFromAmounts(amountCandidates, targetCurrencyId, sourceCurrencyId);
 		}
