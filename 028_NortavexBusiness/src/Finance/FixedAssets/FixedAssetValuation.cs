@@ -21,7 +21,7 @@ namespace Nortavex.Business.Finance.FixedAssets
         public FixedAssetValuation(DateTime valuationDate, InputAmount investment, InputAmount remainingValue, IReadOnlyList<FixedAssetTransaction> transactions)
         {
             // Only the date part is kept, so transactions later on the valuation day still count
-            // when their Date is compared inclusively. The equality check below still needs a
+            // when the date part of their Date is compared inclusively. The equality check below still needs a
             // midnight time.
             this.valuationDate = valuationDate.Date;
 
@@ -41,7 +41,7 @@ namespace Nortavex.Business.Finance.FixedAssets
 
             // Total remaining investments since first investment.
             decimal TotalInvestmentsSinceFirstInvestment = transactions.Where(x => x.Type == FixedAssetTransactionType.Investment)
-                .Where(x => x.Date >= firstInvestmentDate.Value.Date && x.Date <= this.valuationDate)
+                .Where(x => x.Date >= firstInvestmentDate.Value.Date && x.Date.Date <= this.valuationDate)
                 .Sum(x => (decimal?)x.Amount) ?? 0;
 
             // For example, an opening investment of 1000 plus a later investment of 200 gives
@@ -55,7 +55,7 @@ namespace Nortavex.Business.Finance.FixedAssets
             DateTime depreciationFromDate = DateTimeExtensions.Max(firstInvestmentDate.Value, remainingValue?.Date);
 
             this.TotalDepreciationAmount = transactions.Where(x => x.Type == FixedAssetTransactionType.Depreciation)
-                .Where(x => x.Date >= depreciationFromDate && x.Date <= this.valuationDate)
+                .Where(x => x.Date >= depreciationFromDate && x.Date.Date <= this.valuationDate)
                 .Sum(x => (decimal?)x.Amount) ?? 0;
 
             this.DepreciationAmountOnValuationDate = transactions.Where(x => x.Type == FixedAssetTransactionType.Depreciation)
@@ -67,7 +67,7 @@ namespace Nortavex.Business.Finance.FixedAssets
             if (remainingValue != null)
             {
                 remainingInvestmentsSinceBookValueDate = transactions.Where(x => x.Type == FixedAssetTransactionType.Investment)
-                .Where(x => x.Date >= remainingValue.Date && x.Date <= this.valuationDate)
+                .Where(x => x.Date >= remainingValue.Date && x.Date.Date <= this.valuationDate)
                 .Sum(x => (decimal?)x.Amount) ?? 0;
             }
 
