@@ -132,9 +132,8 @@ namespace Nortavex.Business.Finance.GeneralLedger
                 return dimensionId;
             }
 
-            // This finds a row whose parent is fasId, which is a child of the current node rather
-            // than its parent, so the recursion walks downward.
-            var parentRowIndex = t.GetRowIndex(fasId, HierarchicalParentColumn);
+            // This finds the row of the current node's parent, so the recursion walks upward.
+            var parentRowIndex = t.GetRowIndex(t.GetValueAsInt64(rowIndex, HierarchicalParentColumn), IdColumn);
             if (parentRowIndex == -1)
             {
                 return 0;
