@@ -92,7 +92,7 @@ namespace Nortavex.Business.Finance.Processing.Builders
             DebtorRefund refund)
         {
             return new ClearingDocumentCollection(new DocumentData[] { creditNote, refund },
-                loader.FindRelatedCreditorOpenDocuments(creditNote)
+                loader.FindRelatedDebtorOpenDocuments(creditNote)
                     .Where(x => x.DocumentId != creditNote.DocumentId && x.DocumentId != refund.DocumentId));
         }
 
