@@ -53,7 +53,7 @@ namespace Nortavex.Business.Finance.Processing.Builders
             // The invoice and payment are filtered out of the related documents to avoid
             // duplicates in the clearing set.
             DocumentsForClearing = new ClearingDocumentCollection(new DocumentData[] { Invoice, Payment },
-                Loader.FindRelatedCreditorOpenDocuments(Invoice)
+                Loader.FindRelatedDebtorOpenDocuments(Invoice)
                     .Where(x => x.DocumentId != Payment.DocumentId && x.DocumentId != Invoice.DocumentId));
         }
 
