@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Reflection;
 using System.Xml.Serialization;
 
@@ -229,12 +230,12 @@ namespace Nortavex.Business.Finance.VatDeclaration
         }
 
         /// <summary>
-        /// Uses the current culture's decimal separator and rounds to two places, so 1234.567
-        /// becomes "1234.57" under an invariant culture.
+        /// Uses the invariant culture's decimal separator and rounds to two places, so 1234.567
+        /// becomes "1234.57".
         /// </summary>
         private string FormatAmountValue(decimal value)
         {
-            return value.ToString("0.00");
+            return value.ToString("0.00", CultureInfo.InvariantCulture);
         }
     }
 }
