@@ -98,7 +98,7 @@ GROUP BY taxCode.Taxcode_ID, taxCode.Taxcode_IsInclusive, taxCode.Taxcode_TaxTyp
         return new VatDeclarationData
         {
             CompanyName = companyTable.GetValueAsString(0, "Company_Name"),
-            PreviousReportingTill = startDate,
+            PreviousReportingTill = startDate.AddDays(-1),
             ReportingTill = endDate,
             CompanyUid = this.ParseCompanyVatNumber(companyTable.GetValueAsString(0, "Company_VATNumber")),
             CompanyUidCategory = this.ParseCompanyVatCategory(companyTable.GetValueAsString(0, "Company_VATNumber")),
@@ -130,6 +130,7 @@ FROM terpFinancialTransfers
 JOIN tSelectedVatCalculation ON 1 = 1
 WHERE terpFinancialTransfers.FinancialTransfer_Date < tSelectedVatCalculation.FinancialTransfer_Date
 AND terpFinancialTransfers.FinancialTransfer_BOID = {2}
+AND terpFinancialTransfers.FinancialTransfer_Company_ID = tSelectedVatCalculation.FinancialTransfer_Company_ID
 ORDER BY FinancialTransfer_Date DESC
 )
 SELECT FinancialTransfer_Company_ID, tSelectedVatCalculation.FinancialTransfer_Date AS ToDate, tPreviousVatCalculation.FinancialTransfer_Date AS FromDate
