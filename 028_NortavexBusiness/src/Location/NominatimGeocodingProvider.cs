@@ -101,12 +101,14 @@ namespace Nortavex.Business.Location
 
         private async Task<List<NominatimResponse>> GetRequest(Uri url)
         {
-            var httpClient = new HttpClient();
-            httpClient.DefaultRequestHeaders.UserAgent.Clear();
-            // The service expects an identifying User-Agent; the value is built from the cleaned
-            // name and the assembly version.
-            httpClient.DefaultRequestHeaders.UserAgent.Add(new ProductInfoHeaderValue(userAgent, Assembly.GetExecutingAssembly().GetName().Version.ToString()));
-            return NominatimResponse.FromJson(await httpClient.GetStringAsync(url).ConfigureAwait(false));
+            using (var httpClient = new HttpClient())
+            {
+                httpClient.DefaultRequestHeaders.UserAgent.Clear();
+                // The service expects an identifying User-Agent; the value is built from the cleaned
+                // name and the assembly version.
+                httpClient.DefaultRequestHeaders.UserAgent.Add(new ProductInfoHeaderValue(userAgent, Assembly.GetExecutingAssembly().GetName().Version.ToString()));
+                return NominatimResponse.FromJson(await httpClient.GetStringAsync(url).ConfigureAwait(false));
+            }
         }
     }
 
