@@ -89,6 +89,9 @@ namespace Nortavex.Business.MathEvaluator
 
                 if (CharIsOperator(exp[p]))
                 {
+                    // a '-' right after '(' is unary, so it gets its own 0 on the left
+                    if (exp[p] == '-' && p > 0 && exp[p - 1] == '(')
+                        vStack.Push(0);
                     ProcessInputOperator(exp[p], vStack, opStack);
                     p++;
                     continue;
