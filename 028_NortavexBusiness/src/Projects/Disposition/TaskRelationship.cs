@@ -113,11 +113,11 @@ namespace Nortavex.Business.Projects.Disposition
 		}
 		public bool CheckDependentTasks()
 		{
-			bool flag = false;
+			bool flag = true;
 			foreach (Tree item in forest)
 			{
 				flag = item.CheckDependentTasks();
-				if (flag) break;
+				if (!flag) break;
 			}
 			return flag;
 		}
