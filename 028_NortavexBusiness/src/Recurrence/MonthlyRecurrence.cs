@@ -28,12 +28,12 @@ namespace Nortavex.Business.Recurrence
         }
 
         /// <summary>
-        /// The cast throws for other types, so only MonthlyRecurrence instances may be passed.
+        /// Recurrences of other types are never the same as this one.
         /// </summary>
         public override bool IsSame(Recurrence OtherRecurrence)
         {
-            MonthlyRecurrence other = (MonthlyRecurrence)OtherRecurrence;
-            return base.IsSame(OtherRecurrence) && this.day == other.day;
+            MonthlyRecurrence other = OtherRecurrence as MonthlyRecurrence;
+            return base.IsSame(OtherRecurrence) && other != null && this.day == other.day;
         }
 
         public int Day
