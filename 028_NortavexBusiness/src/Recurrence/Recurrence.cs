@@ -394,16 +394,17 @@ namespace Nortavex.Business.Recurrence
                          this.startTime.GetHashCode() ^
                          this.endTime.GetHashCode() ^
                          this.startDate.GetHashCode();
-            if (this.endDate.HasValue)
-                result = result ^ this.endDate.Value.GetHashCode();
-            if (this.numberOfOccurrences.HasValue)
-                result = result ^ this.numberOfOccurrences.Value.GetHashCode();
+            Nullable<DateTime> effectiveEndDate = this.EffectiveEndDate;
+            if (effectiveEndDate.HasValue)
+                result = result ^ effectiveEndDate.Value.Date.GetHashCode();
             return result;
         }
 
         public bool Equals(Recurrence other)
         {
-            // A null argument throws in GetDifferences instead of returning false.
+            // A null argument returns false before GetDifferences is called.
+            if ((object)other == null)
+                return false;
             return (this.GetDifferences(other) == RecurrenceDifferences.None);
         }
 
@@ -457,9 +458,9 @@ namespace Nortavex.Business.Recurrence
         public Recurrence Create(DateTime startDate, Nullable<DateTime> endDate, TimeSpan startTime, TimeSpan endTime)
         {
             Recurrence recurrence = this.Clone();
-            // The start date is assigned without truncating to the date or checking it against the
-            // end date, unlike the constructors.
-            recurrence.startDate = startDate;
+            // The start date is truncated to the date but not checked against the end date,
+            // unlike the constructors.
+            recurrence.startDate = startDate.Date;
             recurrence.EndDate = endDate;
             recurrence.startTime = startTime;
             recurrence.endTime = endTime;
