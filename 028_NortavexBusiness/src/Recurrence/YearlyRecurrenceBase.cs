@@ -76,16 +76,17 @@ namespace Nortavex.Business.Recurrence
 
         protected override int CalculateOccurrenceIndexInternal(DateTime OccurrenceDate)
         {
+            // When the first-year date lies before StartDate, the first occurrence is a year later
+            // and years are counted from that later year.
+            int firstYear = this.StartDate.Year;
+            if (CalculateOccurenceDateInYear(firstYear) < this.StartDate)
+            {
+                firstYear++;
+            }
             // Integer division truncates before the conversion to double, so years part-way
             // through an interval share one index.
-            double yearsFromStart = (OccurrenceDate.Year - this.StartDate.Year)/this.Interval;
+            double yearsFromStart = (OccurrenceDate.Year - firstYear)/this.Interval;
             int OccurrenceIndex = (Convert.ToInt32(yearsFromStart) + 1);
-            // When the first-year date lies before StartDate, the first occurrence is a year later
-            // and every index shifts down by one.
-            if (CalculateOccurenceDateInYear(this.StartDate.Year) < this.StartDate)
-            {
-                OccurrenceIndex--;
-            }
             return OccurrenceIndex;
         }
 
