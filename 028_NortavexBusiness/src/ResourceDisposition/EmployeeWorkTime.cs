@@ -196,7 +196,8 @@ namespace Nortavex.Business.ResourceDisposition
 
             // All of the employee's assignments are loaded so neighbouring calendars can be
             // re-bounded after the move.
-            LoaderData calendar = m_Loader.LoadEmployeeCalendars(new EmployeeCalendarFilter[] { new EmployeeCalendarFilter(DateTime.MinValue, DateTime.MaxValue, oldAssignment.EmployeeId, 0) });
+            LoaderData calendar = m_Loader.LoadEmployeeCalendars(new EmployeeCalendarFilter[] { new EmployeeCalendarFilter(DateTime.MinValue, DateTime.MaxValue, oldAssignment.EmployeeId, 0),
+                                                                                                new EmployeeCalendarFilter(newAssignment.Date, DateTime.MaxValue, new long[] {0}, newAssignment.CalendarId)});
             Employee employee = calendar.GetEmployee(oldAssignment.EmployeeId);
             // Removing before re-adding lets the assignment keep its start date without triggering
             // the duplicate-start exception.
