@@ -102,10 +102,10 @@ namespace Nortavex.Business.ResourceDisposition
                     int index = (int)((task.Start - start).Ticks / step.Ticks);
                     int index2 = (int)((task.End - start).Ticks / step.Ticks);
                     // Slots run from the task's start slot to its end slot, both included, cut off
-                    // at the last slot.
-                    if (index >= 0 && index<bag.Count)
+                    // at the first and last slot.
+                    if (index<bag.Count && (index >= 0 || task.End > start))
                     {
-                        for(var j=index;j<=index2 && j<bag.Count;j++)
+                        for(var j=Math.Max(index, 0);j<=index2 && j<bag.Count;j++)
                             bag[j] = Double.MaxValue;
                     }
                 }
