@@ -68,9 +68,9 @@ namespace Nortavex.Business.ResourceDisposition
             var start = tOld.Dates.Start > tNew.Dates.Start ? tNew.Dates.Start : tOld.Dates.Start;
             var end = tOld.Dates.End < tNew.Dates.End ? tNew.Dates.End : tOld.Dates.End;
             long[] employeesToInvestigate=null;
-            // When either side names an employee, only those employees are loaded; both zero loads
-            // everyone.
-            if (tOld.EmployeeId != 0 || tNew.EmployeeId != 0)
+            // When both sides name an employee, only those employees are loaded; a zero on either
+            // side loads everyone.
+            if (tOld.EmployeeId != 0 && tNew.EmployeeId != 0)
             {
                 employeesToInvestigate = new long[] { tOld.EmployeeId, tNew.EmployeeId };
             }
@@ -120,7 +120,7 @@ namespace Nortavex.Business.ResourceDisposition
             var start = tOld.Dates.Start > tNew.Dates.Start ? tNew.Dates.Start : tOld.Dates.Start;
             var end = tOld.Dates.End < tNew.Dates.End ? tNew.Dates.End : tOld.Dates.End;
             long[] employeesToInvestigate = null;
-            if (tOld.EmployeeId != 0 || tNew.EmployeeId != 0)
+            if (tOld.EmployeeId != 0 && tNew.EmployeeId != 0)
             {
                 employeesToInvestigate = new long[] { tOld.EmployeeId, tNew.EmployeeId };
             }
