@@ -247,9 +247,10 @@ namespace Nortavex.Business.ResourceDisposition
             m_WorkDays = (WorkDay[])other.m_WorkDays.Clone();
             m_Holidays = new SortedList<NamedDateTimeInterval>(other.m_Holidays);
             m_AdditionalWorkTimes = new SortedList<NamedDateTimeInterval>(other.m_AdditionalWorkTimes);
-            // m_ValidationLevel is not copied, so the copy starts at 0 even when the source still
-            // needs validation.
+            // m_ValidationLevel is copied, so the copy needs validation whenever the source still
+            // needs it.
             m_WorkTimeReductions = new SortedList<NamedDateTimeInterval>(other.m_WorkTimeReductions);
+            m_ValidationLevel = other.m_ValidationLevel;
         }
 
         public void SetWorkDay(WorkDay workday)
@@ -303,12 +304,12 @@ namespace Nortavex.Business.ResourceDisposition
                 throw new ArgumentException(string.Format("Additional work time with id [{0}] already exists: [{1:yyyy-MM-dd HH:mm:ss}, {2:yyyy-MM-dd HH:mm:ss})", id, start, end));
             }
             m_AdditionalWorkTimes.Add(new NamedDateTimeInterval(id, name, start, end));
-            m_ValidationLevel = AdditionalWorkTimeValidation;
+            m_ValidationLevel = Math.Max(m_ValidationLevel, AdditionalWorkTimeValidation);
         }
         public void RemoveAdditionalWorkTime(long id)
         {
             m_AdditionalWorkTimes.RemoveAll(x => x.Id == id);
-            m_ValidationLevel = AdditionalWorkTimeValidation;
+            m_ValidationLevel = Math.Max(m_ValidationLevel, AdditionalWorkTimeValidation);
         }
         public void AddWorkTimeReduction(NamedDateTimeInterval t)
         {
@@ -325,12 +326,12 @@ namespace Nortavex.Business.ResourceDisposition
                 throw new ArgumentException(string.Format("Work time reduction with id [{0}] already exists: [{1:yyyy-MM-dd HH:mm:ss}, {2:yyyy-MM-dd HH:mm:ss})", id, start, end));
             }
             m_WorkTimeReductions.Add(new NamedDateTimeInterval(id, name, start, end));
-            m_ValidationLevel = WorkTimeReductionValidation;
+            m_ValidationLevel = Math.Max(m_ValidationLevel, WorkTimeReductionValidation);
         }
         public void RemoveWorkTimeReduction(long id)
         {
             m_WorkTimeReductions.RemoveAll(x => x.Id == id);
-            m_ValidationLevel = WorkTimeReductionValidation;
+            m_ValidationLevel = Math.Max(m_ValidationLevel, WorkTimeReductionValidation);
         }
 
         // Three different "levels" of validation are implemented. They are:
