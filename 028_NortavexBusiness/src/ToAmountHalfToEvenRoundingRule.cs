@@ -16,7 +16,7 @@ namespace Nortavex.Business
 
         public RoundedAmount Round(decimal amount)
         {
-            decimal roundedAmount = Math.Round(amount / this.RoundToAmount, MidpointRounding.AwayFromZero) * this.RoundToAmount;
+            decimal roundedAmount = Math.Round(amount / this.RoundToAmount, MidpointRounding.ToEven) * this.RoundToAmount;
 
             return new RoundedAmount(roundedAmount, roundedAmount - amount, CurrencyId);
         }
