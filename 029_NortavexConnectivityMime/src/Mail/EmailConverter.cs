@@ -970,7 +970,7 @@ namespace Nortavex.Connectivity.Mime.Mail
 				if (this.RemoveUnsafeHml && !TryRemoveUnsafeHml(ref html))
 				{
 					AddInsecureHtmlWarning((Email)biEmail);
-					html = message.BodyPlainText;
+					html = HttpUtility.HtmlEncode(message.BodyPlainText);
 				}
 
 				html = AddEnclosingHtmlElement(html);
