@@ -46,6 +46,7 @@ namespace Nortavex.Connectivity.Mime.Vcf
 
 			// business delivery address
 			vCardDeliveryAddress aBusiness = new vCardDeliveryAddress();
+			aBusiness.AddressType = vCardDeliveryAddressTypes.Work;
 			aBusiness.Street = vCard.Properties["VCard_Street"].ValueAsString;
 			aBusiness.City = vCard.Properties["VCard_City"].ValueAsString;
 			aBusiness.PostalCode = vCard.Properties["VCard_Postalcode"].ValueAsString;
