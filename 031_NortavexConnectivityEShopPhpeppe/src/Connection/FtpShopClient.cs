@@ -71,9 +71,9 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Connection
             response?.Dispose();
             response = (FtpWebResponse)ex.Response;
 
-            // ex.Response is null for errors without a server reply, such as a timeout, so this
-            // line can throw NullReferenceException.
-            if (response.StatusCode == FtpStatusCode.ActionNotTakenFileUnavailable)
+            // ex.Response is null for errors without a server reply, such as a timeout, so such
+            // errors leave the result true.
+            if (response?.StatusCode == FtpStatusCode.ActionNotTakenFileUnavailable)
                exists = false;
          }
          finally
