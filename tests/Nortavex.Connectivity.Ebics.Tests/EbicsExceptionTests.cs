@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Security;
 using Xunit;
 
@@ -53,6 +54,19 @@ namespace Nortavex.Connectivity.Ebics.Tests
 
                 Assert.Equal("InvalidPassword", exception.LocalizableMessage.TranslationKey);
                 Assert.False(exception.IsRecoverable);
+            }
+        }
+
+        [Fact]
+        public void WrongPinLeavesNoKeyFileInTheTemporaryDirectory()
+        {
+            using (var bed = new EbicsTestBed())
+            {
+                var configuration = new OtherPinConfiguration(bed.CreateConfiguration(), "wrong");
+
+                Assert.Throws<EbicsException>(() => EbicsServiceFactory.GetEbicsService(configuration, bed.TemporaryPath));
+
+                Assert.Empty(Directory.GetFiles(bed.TemporaryPath));
             }
         }
 
