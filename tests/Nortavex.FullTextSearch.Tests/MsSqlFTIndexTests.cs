@@ -27,6 +27,12 @@ namespace Nortavex.FullTextSearch.Tests
         }
 
         [Fact]
+        public void SearchWithNoValidWordFindsNoRows()
+        {
+            Assert.Equal("0=1", new MsSqlFTIndex(null).GetFulltextSearchSQL(" * ", 1, "Account_ID"));
+        }
+
+        [Fact]
         public void LocalFilterAndSuppressTop_FollowTheKeyLists()
         {
             var index = new MsSqlFTIndex(null);
