@@ -41,6 +41,41 @@ namespace Nortavex.Controls.Pivot.Tests
         }
 
         [Fact]
+        public void DrilldownOnTheEmptyGroupAsksForItsNullRows()
+        {
+            string sql = null;
+            var dimensions = new List<DimensionSetting>
+            {
+                new DimensionSetting { Name = "Region", Visible = true },
+                new DimensionSetting { Name = "City", Visible = true },
+            };
+            var measures = new List<MeasureSetting> { new MeasureSetting { Name = "Amount", Formula = Formula.SUM, Visible = true } };
+
+            Assert.Throws<StopException>(() => LoadDataHelper.GetDataTable(dimensions, measures,
+                "SELECT * FROM Sales", string.Empty, null, s => { sql = s; throw new StopException(); },
+                new Dictionary<string, object> { { "Region", "North" }, { "City", null } }));
+
+            Assert.Contains("Region = 'North'", sql);
+            Assert.Contains("City IS NULL", sql);
+        }
+
+        [Fact]
+        public void AggregateWrittenInTheQueryKeepsItsQuotes()
+        {
+            string sql = null;
+            var dimensions = new List<DimensionSetting> { new DimensionSetting { Name = "Region", Visible = true } };
+            var measures = new List<MeasureSetting>
+            {
+                new MeasureSetting { Name = "SUM(CASE WHEN Status = 'open' THEN Amount END)", Formula = Formula.AGGREGATION_IN_QUERY, Visible = true },
+            };
+
+            Assert.Throws<StopException>(() => LoadDataHelper.GetDataTable(dimensions, measures,
+                "SELECT * FROM Sales", string.Empty, null, s => { sql = s; throw new StopException(); }));
+
+            Assert.Contains("SUM(CASE WHEN Status = 'open' THEN Amount END) AS 'SUM(CASE WHEN Status = ''open'' THEN Amount END)'", sql);
+        }
+
+        [Fact]
         public void NoVisibleMeasureGivesNoTableAndNoQuery()
         {
             var called = false;

@@ -62,6 +62,19 @@ namespace Nortavex.Controls.Pivot.Tests
         }
 
         [Fact]
+        public void MeasureSavedWithoutCellFormatStillLoads()
+        {
+            var grid = CreateGrid();
+            var config = new ConfigManager();
+            var xml = SettingsXml.Replace("<CellFormat><FormatString/><FormatType>None</FormatType></CellFormat>", string.Empty);
+
+            config.LoadSettings(grid, xml, s => s);
+
+            Assert.Equal(2, grid.Fields.Count);
+            Assert.Equal(PivotGridAllowedAreas.DataArea, grid.Fields[1].AllowedAreas);
+        }
+
+        [Fact]
         public void SqlFieldNameComesFromTheFormatRulesNameElseFieldName()
         {
             var field = new PivotGridField { FieldName = "Region_Translated" };
