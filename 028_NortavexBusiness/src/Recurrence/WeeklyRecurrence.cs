@@ -30,14 +30,14 @@ namespace Nortavex.Business.Recurrence
         }
 
         /// <summary>
-        /// The cast throws InvalidCastException when the other recurrence is not weekly. Days are
-        /// compared by their comma-joined text, so their order matters.
+        /// Recurrences that are not weekly are never the same as this one. Days are compared by
+        /// their comma-joined text, so their order matters.
         /// </summary>
         public override bool IsSame(Recurrence OtherRecurrence)
         {
-            WeeklyRecurrence r = (WeeklyRecurrence)OtherRecurrence;
+            WeeklyRecurrence r = OtherRecurrence as WeeklyRecurrence;
 
-            return base.IsSame(OtherRecurrence) &&
+            return base.IsSame(OtherRecurrence) && r != null &&
                    this.daysOfTheWeek.ToString(",") == r.daysOfTheWeek.ToString(",");
         }
 
