@@ -38,14 +38,13 @@ namespace Nortavex.Business.Recurrence
 		}
 
 		/// <summary>
-		/// Throws InvalidCastException if OtherRecurrence is of another type, so callers must only
-		/// compare like with like.
+		/// Recurrences of other types are never the same as this one.
 		/// </summary>
 		public override bool IsSame(Recurrence OtherRecurrence)
 		{
-			RelativeMonthlyRecurrence other = (RelativeMonthlyRecurrence)OtherRecurrence;
+			RelativeMonthlyRecurrence other = OtherRecurrence as RelativeMonthlyRecurrence;
 			return
-				base.IsSame(OtherRecurrence) &&
+				base.IsSame(OtherRecurrence) && other != null &&
 				this.dayChoice == other.dayChoice &&
 				this.weekdayChoice == other.weekdayChoice;
 		}
