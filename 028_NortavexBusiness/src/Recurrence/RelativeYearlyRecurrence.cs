@@ -37,13 +37,12 @@ namespace Nortavex.Business.Recurrence
         }
 
         /// <summary>
-        /// The cast throws InvalidCastException when the other pattern is a different type, so
-        /// callers must only pass a RelativeYearlyRecurrence.
+        /// Recurrences of other types are never the same as this one.
         /// </summary>
         public override bool IsSame(Recurrence OtherRecurrence)
         {
-            RelativeYearlyRecurrence other = (RelativeYearlyRecurrence)OtherRecurrence;
-            return base.IsSame(OtherRecurrence) && this.dayChoice == other.dayChoice && this.weekdayChoice == other.weekdayChoice;
+            RelativeYearlyRecurrence other = OtherRecurrence as RelativeYearlyRecurrence;
+            return base.IsSame(OtherRecurrence) && other != null && this.dayChoice == other.dayChoice && this.weekdayChoice == other.weekdayChoice;
 
         }
 
