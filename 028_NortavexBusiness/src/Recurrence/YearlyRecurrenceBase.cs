@@ -32,8 +32,8 @@ namespace Nortavex.Business.Recurrence
 
         public override bool IsSame(Recurrence OtherRecurrence)
         {
-            YearlyRecurrenceBase other = (YearlyRecurrenceBase)OtherRecurrence;
-            return base.IsSame(OtherRecurrence) && this.month == other.month;
+            YearlyRecurrenceBase other = OtherRecurrence as YearlyRecurrenceBase;
+            return base.IsSame(OtherRecurrence) && other != null && this.month == other.month;
 
         }
 
