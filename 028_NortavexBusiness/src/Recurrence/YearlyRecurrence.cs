@@ -29,8 +29,8 @@ namespace Nortavex.Business.Recurrence
 
         public override bool IsSame(Recurrence OtherRecurrence)
         {
-            YearlyRecurrence other = (YearlyRecurrence)OtherRecurrence;
-            return base.IsSame(OtherRecurrence) && this.day == other.day;
+            YearlyRecurrence other = OtherRecurrence as YearlyRecurrence;
+            return base.IsSame(OtherRecurrence) && other != null && this.day == other.day;
         }
 
         public int Day
