@@ -61,10 +61,10 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V04
                 switch (t)
                 {
                     case BalanceType12Code.CLBD:
-                        result.ClosingBalance = balance.Amt.Value;
+                        result.ClosingBalance = balance.CdtDbtInd == CreditDebitCode.DBIT ? -balance.Amt.Value : balance.Amt.Value;
                         break;
                     case BalanceType12Code.OPBD:
-                        result.OpeningBalance = balance.Amt.Value;
+                        result.OpeningBalance = balance.CdtDbtInd == CreditDebitCode.DBIT ? -balance.Amt.Value : balance.Amt.Value;
                         break;
                 }
             }
