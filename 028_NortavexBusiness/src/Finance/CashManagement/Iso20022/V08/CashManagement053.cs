@@ -50,10 +50,10 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V08
                 switch (balance.Tp.CdOrPrtry.Item)
                 {
                     case "OPBD":
-                        result.OpeningBalance = balance.Amt.Value;
+                        result.OpeningBalance = balance.CdtDbtInd == CreditDebitCode.DBIT ? -balance.Amt.Value : balance.Amt.Value;
                         break;
                     case "CLBD":
-                        result.ClosingBalance = balance.Amt.Value;
+                        result.ClosingBalance = balance.CdtDbtInd == CreditDebitCode.DBIT ? -balance.Amt.Value : balance.Amt.Value;
                         break;
                 }
             }
