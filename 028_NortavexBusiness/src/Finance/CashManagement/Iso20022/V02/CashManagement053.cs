@@ -394,14 +394,15 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
                 return exchangeRateCandidate?.CcyXchg?.XchgRate;
             }
 
-            // Derivation from amounts only uses transaction-level amounts, so a batch passing a
-            // null transaction can only derive a rate from its own instructed amount.
+            // Derivation from amounts uses transaction-level amounts; a batch passing a null
+            // transaction sets its own instructed amount against the entry amount.
             var amountDetailsCandidates = new[]
             {
                 transactionAmountDetails?.Amt,
                 transaction?.AmtDtls?.CntrValAmt?.Amt,
                 transaction?.AmtDtls?.InstdAmt?.Amt,
-                transaction?.AmtDtls?.TxAmt?.Amt
+                transaction?.AmtDtls?.TxAmt?.Amt,
+                transaction == null ? reportEntry.Amt : null
             };
 
             var amountCandidates = amountDetailsCandidates.Where(x => x != null);
