@@ -404,15 +404,16 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
                 return result?.CcyXchg?.XchgRate;
             }
 
-            // Fallback: derive the rate from two amounts. Only transaction-level amounts are used
-            // here, so for a batch, where transaction is null, only the chosen amount is left and
-            // a rate cannot come from amounts.
+            // Fallback: derive the rate from two amounts. Transaction-level amounts are used
+            // here; for a batch, where transaction is null, the chosen amount is set against the
+            // entry amount.
             ActiveOrHistoricCurrencyAndAmount[] allValues2 =
             {
                 transactionAmountDetails?.Amt,
                 transaction?.AmtDtls?.CntrValAmt?.Amt,
                 transaction?.AmtDtls?.InstdAmt?.Amt,
-                transaction?.AmtDtls?.TxAmt?.Amt
+                transaction?.AmtDtls?.TxAmt?.Amt,
+                transaction == null ? reportEntry.Amt : null
             };
             IEnumerable<ActiveOrHistoricCurrencyAndAmount> amountDetails = allValues2.Where(x => x != null);
 
