@@ -380,7 +380,8 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V04
             // No explicit rate was found, so the rate is derived from two amounts in different
             // currencies, e.g. 110.00 in the account currency against 100.00 in the transaction
             // currency gives 1.1.
-            var amountDetails = new[] { transaction?.Amt, transactionAmountDetails?.Amt, transaction?.AmtDtls?.CntrValAmt?.Amt, transaction?.AmtDtls?.InstdAmt?.Amt, transaction?.AmtDtls?.TxAmt?.Amt }
+            var amountDetails = new[] { transaction?.Amt, transactionAmountDetails?.Amt, transaction?.AmtDtls?.CntrValAmt?.Amt, transaction?.AmtDtls?.InstdAmt?.Amt, transaction?.AmtDtls?.TxAmt?.Amt,
+                transaction == null ? reportEntry.Amt : null }
                 .Where(x => x != null);
 
             return this.CalculateExchangeRateFromAmounts(amountDetails, targetCurrencyId, sourceCurrencyId);
