@@ -377,6 +377,7 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V08
                 , transaction?.AmtDtls?.CntrValAmt?.Amt,
                 transaction?.AmtDtls?.InstdAmt?.Amt,
                 transaction?.AmtDtls?.TxAmt?.Amt,
+                transaction == null ? reportEntry.Amt : null,
             }.Where(x => x != null);
 
             return CalculateExchangeRateFromAmounts(amounts, targetCurrencyId, sourceCurrencyId);
