@@ -83,6 +83,25 @@ namespace Nortavex.Business.Core.Tests
   </BkToCstmrDbtCdtNtfctn>
 </Document>";
 
+        // A batch entry in CHF whose instructed amount is in EUR, without an exchange block.
+        private const string Camt053V04ForeignBatch = @"<Document xmlns=""urn:iso:std:iso:20022:tech:xsd:camt.053.001.04"">
+  <BkToCstmrStmt>
+    <GrpHdr><MsgId>STMT-4</MsgId><CreDtTm>2024-06-03T07:00:00</CreDtTm></GrpHdr>
+    <Stmt>
+      <Id>4</Id>
+      <Acct><Id><IBAN>CH9300762011623852957</IBAN></Id></Acct>
+      <Ntry>
+        <Amt Ccy=""CHF"">95.00</Amt><CdtDbtInd>CRDT</CdtDbtInd><Sts>BOOK</Sts>
+        <BookgDt><Dt>2024-06-03</Dt></BookgDt><ValDt><Dt>2024-06-03</Dt></ValDt>
+        <BkTxCd><Domn><Cd>PMNT</Cd><Fmly><Cd>RCDT</Cd><SubFmlyCd>VCOM</SubFmlyCd></Fmly></Domn></BkTxCd>
+        <AddtlInfInd><MsgId>CAMT054-EUR-1</MsgId></AddtlInfInd>
+        <AmtDtls><InstdAmt><Amt Ccy=""EUR"">100.00</Amt></InstdAmt></AmtDtls>
+        <NtryDtls><Btch><PmtInfId>EUR-BATCH-1</PmtInfId><NbOfTxs>2</NbOfTxs></Btch></NtryDtls>
+      </Ntry>
+    </Stmt>
+  </BkToCstmrStmt>
+</Document>";
+
         private static IAccountStatement Parse(string xml) => new AccountStatementParserFactory().GetAccountStatementParser(xml);
 
         [Fact]
@@ -159,6 +178,29 @@ namespace Nortavex.Business.Core.Tests
             Assert.Equal(300.00m, batch.Amount);
             Assert.Equal(BankTransactionType.Credit, batch.TransactionType);
             Assert.Equal(new DateTime(2024, 5, 6), batch.BookingDate);
+        }
+
+        [Fact]
+        public void ReadsDebitBalanceAsNegativeOfCamt053()
+        {
+            var header = Parse(Camt053V02.Replace(@"1000.00</Amt><CdtDbtInd>CRDT", @"1000.00</Amt><CdtDbtInd>DBIT")).ParseStatementHeader();
+
+            Assert.Equal(-1000.00m, header.OpeningBalance);
+            Assert.Equal(1250.50m, header.ClosingBalance);
+            Assert.Equal(2250.50m, header.TotalAmount);
+            Assert.Equal(BankTransactionType.Credit, header.TotalAmountType);
+        }
+
+        [Fact]
+        public void DerivesBatchRateFromEntryAmountOfCamt053()
+        {
+            var batch = Assert.Single(Parse(Camt053V04ForeignBatch).ParseStatementRows().Batches);
+
+            Assert.Equal("EUR-BATCH-1", batch.UniqId);
+            Assert.Equal(100.00m, batch.Amount);
+            Assert.Equal(TestCurrencies.Eur, batch.TransactionCurrencyId);
+            Assert.Equal(TestCurrencies.Chf, batch.AccountCurrencyId);
+            Assert.Equal(0.95m, batch.ExchangeRate);
         }
 
         [Fact]
