@@ -30,5 +30,27 @@ namespace Nortavex.Business.Core.Tests
             Assert.Equal(3, recurrence.EffectiveNumberOfOccurrences);
             Assert.Throws<ArgumentException>(() => recurrence.CalculateOccurrenceDate(4));
         }
+
+        [Fact]
+        public void MonthlyWithEndDateEqualsSameWithOccurrenceCount()
+        {
+            var byEndDate = new MonthlyRecurrence(new DateTime(2024, 1, 20), new DateTime(2024, 6, 30), 2, TimeSpan.Zero, TimeSpan.Zero, 10);
+            var byCount = new MonthlyRecurrence(new DateTime(2024, 1, 20), 2, TimeSpan.Zero, TimeSpan.Zero, 3, 10);
+
+            Assert.True(byEndDate.Equals(byCount));
+            Assert.Equal(byEndDate.GetHashCode(), byCount.GetHashCode());
+            Assert.False(byEndDate.Equals((Recurrence.Recurrence)null));
+        }
+
+        [Fact]
+        public void YearlyEveryTwoYearsCountsFromTheFirstOccurrence()
+        {
+            var recurrence = new YearlyRecurrence(new DateTime(2020, 6, 15), 2, TimeSpan.Zero, TimeSpan.Zero, 10, 3);
+
+            Assert.Equal(new DateTime(2021, 3, 10), recurrence.CalculateOccurrenceDate(1));
+            Assert.Equal(new DateTime(2023, 3, 10), recurrence.CalculateOccurrenceDate(2));
+            Assert.Equal(1, recurrence.CalculateOccurrenceIndex(new DateTime(2021, 3, 10)));
+            Assert.Equal(2, recurrence.CalculateOccurrenceIndex(new DateTime(2023, 3, 10)));
+        }
     }
 }
