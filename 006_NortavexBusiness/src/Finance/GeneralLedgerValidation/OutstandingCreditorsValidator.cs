@@ -89,9 +89,9 @@ Group By PurchaseDocument_Currency_ID, FinancialAccount_ID";
 
         public override List<OutstandingAccountsDocumentDTO> GetOutstandingAccountsTable(long companyId, DateTime end, BusinessItem parentBI)
         {
-            // Here the end date is used as given with >=, unlike the exclusive next-day bound used
-            // when selecting accounts.
-            var timeStampEnd = BusinessProperty.GetTimeStamp(end, DateFormat.GeneralDate);
+            // As when selecting accounts, the end date is moved one day forward and compared with
+            // "<", so the last day is fully included.
+            var timeStampEnd = BusinessProperty.GetTimeStamp(end.AddDays(1), DateFormat.GeneralDate);
 
             // A document counts as outstanding at the end date when it is dated on or before it
             // and unpaid or paid only afterwards. The CASE flips the sign for one group of
@@ -119,9 +119,9 @@ AND
 AND (PurchaseDocument_Status_Dimension_ID = [{{GetItemIDbyGuid(b842f2c2-37a3-47c0-9c10-1fcedc7fb501)}}]
     OR (PurchaseDocument_Status_Dimension_ID = [{{GetItemIDbyGuid(d9ca7285-0bdd-4e66-b529-3e7829b494d8)}}] AND  PurchaseDocument_DateClearing IS NOT NULL AND PurchaseDocument_DatePayment IS NOT NULL) )
 AND
-    {timeStampEnd} >= PurchaseDocument_Date
+    {timeStampEnd} > PurchaseDocument_Date
 AND
-    (PurchaseDocument_DatePayment IS NULL OR PurchaseDocument_DatePayment > {timeStampEnd})
+    (PurchaseDocument_DatePayment IS NULL OR PurchaseDocument_DatePayment >= {timeStampEnd})
 ORDER BY PurchaseDocument_Date";
 
             var table = portal.GetTable(parentBI.ReplaceSQL(sql));
