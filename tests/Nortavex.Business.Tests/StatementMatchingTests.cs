@@ -4,6 +4,7 @@ using System.Linq;
 using System.Reflection;
 using Nortavex.BW2Client.Extensions;
 using Nortavex.Business.Finance.Processing;
+using Nortavex.Business.Finance.Processing.Structures;
 using Nortavex.Connectivity.EShop.PhpepperShop.Tests;
 using Nortavex.ObjectModel;
 using OblaTec.BW2Browser.BusinessObjects;
@@ -58,6 +59,37 @@ namespace Nortavex.Business.Tests
             // of its order 55 (the only order given) to close it; unmatched, the line ends in "Can
             // not find suitable payment order", matched to another order in "no open items".
             Assert.Null(result.ItemResults.Single().Text);
+        }
+
+        // A debtor payment of 98.50 related to invoice 8 is found by its amount also where the
+        // user's culture writes a decimal comma.
+        [Fact]
+        public void RelatedDebtorPaymentIsFoundByItsAmountUnderADecimalCommaCulture()
+        {
+            var portal = Program.Join();
+            var start = LoggedInPortal.OpenedItem(1, 1);
+            portal.Application.InitializedStartItem(start);
+            ((ConcurrentDictionary<string, BusinessItem>)typeof(PortalExtensions).GetField("businessItems", BindingFlags.NonPublic | BindingFlags.Static).GetValue(null))["32fe57cc-0674-46c2-bd90-b106723e7b21"] = start;
+            var booked = new DateTime(2026, 12, 18);
+            LoggedInPortal.Rows("SalesDocument_AmountTotal = 98.50", "SalesDocument_BOID, SalesDocument_ID, SalesDocument_Number, SalesDocument_Date, SalesDocument_BankAccount_ID, SalesDocument_Company_ID, " +
+                "SalesDocument_CompanySite_ID, SalesDocument_Account_ID, SalesDocument_AccountContact_ID, SalesDocument_FinancialAccount_ID, SalesDocument_Project_ID, SalesDocument_Personnel_ID, " +
+                "SalesDocument_Language_Dimension_ID, SalesDocument_DebtorRelationGuid, SalesDocument_RelationGuid, SalesDocument_Currency_ID, SalesDocument_CC_Currency_ID, SalesDocument_CurrencyRate, " +
+                "SalesDocument_AmountTotal, SalesDocument_DateClearing, SalesDocument_Edit_Status_Dimension_ID, FinancialStatementItemRelationExists",
+                Constants.Sales.Objects.Payment.Id, 9L, "Z-9", booked, 5L, 2L, 0L, 500L, 0L, 0L, 0L, 0L, 0L, "g8", "", 1L, 1L, 1m, 98.5m, booked, Constants.Sales.Dimensions.EditStatusReleased.Id, "False");
+            var invoice = new DebtorInvoice { DebtorRelationGuid = "g8" };
+            invoice.SetUniqueId(new ItemUniqueId(8, Constants.Sales.Objects.Invoice.Id));
+            var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try
+            {
+                var payments = ContainerFactory.GetItem<IDataLoader>().FindRelatedDebtorPayments(invoice, 98.50m).ToList();
+
+                Assert.Equal(9, Assert.Single(payments).DocumentId);
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+            }
         }
     }
 }
