@@ -230,7 +230,8 @@ namespace Nortavex.Business.CustomerServices.Rental
             if (IsClosed) return;
             // The refresh button is disabled while loading so a second click cannot start an
             // overlapping load; it is re-enabled in finally unless the item was closed meanwhile.
-            refreshMenuItem.Enabled = false;
+            if (refreshMenuItem != null)
+                refreshMenuItem.Enabled = false;
             try
             {
                 // Only active rental objects are shown; the search and filter conditions are
@@ -248,7 +249,7 @@ namespace Nortavex.Business.CustomerServices.Rental
             }
             finally
             {
-                if (!IsClosed)
+                if (!IsClosed && refreshMenuItem != null)
                     refreshMenuItem.Enabled = true;
             }
         }
