@@ -45,8 +45,8 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
             // Week starts on Sunday: subtracting the DayOfWeek number from today gives the Sunday
             // of the current week, e.g. Wednesday the 10th minus 3 days gives Sunday the 7th.
             startDate = DateTime.Today.AddDays(0 - (int)DateTime.Today.DayOfWeek);
-            // End is the following Sunday, and BETWEEN includes both ends, so a quote dated on
-            // that Sunday falls in both ThisWeek and NextWeek.
+            // End is the following Sunday, and BETWEEN includes both ends, so NextWeek starts the
+            // day after it and a quote dated on that Sunday falls in ThisWeek only.
             endDate = startDate.AddDays(7);
 
             // Each entry is a SQL predicate pasted verbatim into the {2} slot of the query in
@@ -58,7 +58,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                 {OpenSalesQuotesDateRangeFilter.All, "1 = 1" },
                 {OpenSalesQuotesDateRangeFilter.Today,"CAST(SalesDocument_Date AS DATE) = " + businessItem.Portal.DBHelper.GetTimeStamp(DateTime.Today) },
                 {OpenSalesQuotesDateRangeFilter.ThisWeek,"CAST(SalesDocument_Date AS DATE) BETWEEN " + businessItem.Portal.DBHelper.GetTimeStamp(startDate)+" AND "+ businessItem.Portal.DBHelper.GetTimeStamp(endDate) },
-                {OpenSalesQuotesDateRangeFilter.NextWeek,"CAST(SalesDocument_Date AS DATE) BETWEEN " + businessItem.Portal.DBHelper.GetTimeStamp(startDate.AddDays(7))+" AND "+ businessItem.Portal.DBHelper.GetTimeStamp(endDate.AddDays(7)) },
+                {OpenSalesQuotesDateRangeFilter.NextWeek,"CAST(SalesDocument_Date AS DATE) BETWEEN " + businessItem.Portal.DBHelper.GetTimeStamp(startDate.AddDays(8))+" AND "+ businessItem.Portal.DBHelper.GetTimeStamp(endDate.AddDays(7)) },
                 {OpenSalesQuotesDateRangeFilter.LaterNextWeek,"CAST(SalesDocument_Date AS DATE) > " + businessItem.Portal.DBHelper.GetTimeStamp(endDate.AddDays(7)) },
             };
             // Base initialisation runs last, since it may call GetDesktopItem and GetInfo, which
