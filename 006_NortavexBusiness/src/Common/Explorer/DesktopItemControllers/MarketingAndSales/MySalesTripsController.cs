@@ -54,7 +54,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
             var start = DateTime.Today;
             var weekStart = start.AddDays(-((int)DateTime.Today.DayOfWeek));
             // weekEnd is the next Sunday. BETWEEN includes both ends, so the Current range spans
-            // eight days and shares its last day with the first day of the Next range.
+            // eight days and the Next range starts the day after it.
             var weekEnd = weekStart.AddDays(7);
             // The date conditions are fixed when Init runs. A widget left open past midnight keeps
             // filtering by the old day and week.
@@ -63,7 +63,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                 {
                     { DateRangeFilter.Today, $"CAST(SalesRoutePlan_Date AS DATE) <= {businessItem.Portal.DBHelper.GetTimeStamp(DateTime.Today, DateFormat.ShortDate)}" },
                     { DateRangeFilter.ThisWeek, $"CAST(SalesRoutePlan_Date AS DATE) BETWEEN {businessItem.Portal.DBHelper.GetTimeStamp(weekStart, DateFormat.ShortDate)} AND {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd, DateFormat.ShortDate)}" },
-                    { DateRangeFilter.NextWeek, $"CAST(SalesRoutePlan_Date AS DATE) BETWEEN {businessItem.Portal.DBHelper.GetTimeStamp(weekStart.AddDays(7), DateFormat.ShortDate)} AND {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd.AddDays(7), DateFormat.ShortDate)}"},
+                    { DateRangeFilter.NextWeek, $"CAST(SalesRoutePlan_Date AS DATE) BETWEEN {businessItem.Portal.DBHelper.GetTimeStamp(weekStart.AddDays(8), DateFormat.ShortDate)} AND {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd.AddDays(7), DateFormat.ShortDate)}"},
                     { DateRangeFilter.LaterNextWeek, $"CAST(SalesRoutePlan_Date AS DATE) > {businessItem.Portal.DBHelper.GetTimeStamp(weekEnd.AddDays(7), DateFormat.ShortDate)}"},
                 };
 
