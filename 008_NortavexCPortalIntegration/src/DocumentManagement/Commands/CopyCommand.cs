@@ -30,7 +30,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
         {
             // The returned id belongs to the new copy, and that copy's form is opened instead of
             // the original's.
-            var id = await this.client.ApiV1PrimeDocumentCopyDocumentAsync(new CopyDocumentCommand{DocumentId = (int)document.Id, CopyRelations = true, CopyTags = true}, executionParameters.CancellationToken).ConfigureAwait(false);
+            var id = await this.client.ApiV1PrimeDocumentCopyDocumentAsync(new CopyDocumentCommand{DocumentId = (int)document.Id, CopyRelations = true, CopyTags = true}, executionParameters.CancellationToken).ConfigureAwait(true);
             ContainerFactory.GetItem<OblaTec.BW2Browser.IControlDataProviderFactory>().GetControlDataProvider(DocumentModel.BusinessObjectGuid, id).ShowForm(false);
         }
     }
