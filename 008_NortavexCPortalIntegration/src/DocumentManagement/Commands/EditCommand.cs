@@ -55,7 +55,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
             CheckWriteAccess();
 
             // The checkout records this machine's name along with the document.
-            await client.ApiV1PrimeDocumentCheckoutDocumentAsync(new CheckoutDocumentCommand() { DocumentId = (int)document.Id, Computer = Environment.MachineName }, executionParameters.CancellationToken).ConfigureAwait(false);
+            await client.ApiV1PrimeDocumentCheckoutDocumentAsync(new CheckoutDocumentCommand() { DocumentId = (int)document.Id, Computer = Environment.MachineName }, executionParameters.CancellationToken).ConfigureAwait(true);
 
             string localFilePath = string.Empty;
             // The file is downloaded only when the document was not already checked out to this
