@@ -26,6 +26,16 @@ namespace Nortavex.DocumentServer.Tests
 		}
 
 		[Fact]
+		public void Font_size_or_indent_given_by_a_keyword_keeps_the_default()
+		{
+			var styles = TextStyleFactory.ParseCss("p { font-size: medium; text-indent: inherit; color: #FF0000; }", "Arial", 10);
+
+			Assert.Equal(10f, styles["p"].FontSize);
+			Assert.Null(styles["p"].TextIndent);
+			Assert.Equal(Color.FromArgb(255, 0, 0).ToArgb(), styles["p"].Color.ToArgb());
+		}
+
+		[Fact]
 		public void No_default_css_gives_one_paragraph_style_with_the_default_font()
 		{
 			var styles = TextStyleFactory.ParseDefaultCss(null, "Arial", 9);
