@@ -125,6 +125,14 @@ namespace Nortavex.CPortalIntegration.Tests
             Assert.Equal(401, refused.StatusCode);
         }
 
+        [Fact]
+        public void AProblemWithNoDetailAndNoFieldMessagesShowsItsTitle()
+        {
+            var conflict = new ApiException("HTTP 409", 409, "{\"title\":\"The document is checked out.\",\"status\":409,\"errors\":{}}", null, null);
+
+            Assert.Equal("The document is checked out.", Exceptions.CPortalIntegrationException.Create(conflict).Message);
+        }
+
         private static void Unwrap(Action action)
         {
             try
