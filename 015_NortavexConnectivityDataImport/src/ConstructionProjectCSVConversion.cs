@@ -316,12 +316,8 @@ namespace Nortavex.Connectivity.DataImport
 									contactId = HashString(m_Items[devstart[para]]);
 								}
 								
-								// The shift count is 4 plus the name hash, not a shift by 4
-								// followed by an addition. C# masks a long shift count to its low
-								// 6 bits. For lastname "A" the hash is 23*31+65 = 778, so the
-								// count is 782, which masks to 14. The id is then the company id
-								// shifted left by 14.
-								contactId <<= 4 + HashString(lastname);
+								// The company id is shifted left by 4 and the name hash is added.
+								contactId = (contactId << 4) + HashString(lastname);
 								
 								project.Add(new XElement("contactrole",
 									new XAttribute("company_id", m_Items[devstart[para]]),
