@@ -369,10 +369,8 @@ namespace Nortavex.Connectivity.DataImport
                     id = HashString(addressId);
                 }
 
-                // The C# long shift uses only the low 6 bits of the count, so the effective shift
-                // is (4 + hash) mod 64. Bits shifted out are lost, so different contacts can end
-                // up with the same id.
-                id <<= (4 + HashString(lastname));
+                // The id is shifted left by 4 and the hash of the last name is added.
+                id = (id << 4) + HashString(lastname);
 
                 project.Add(
                     new XElement("contactrole",
