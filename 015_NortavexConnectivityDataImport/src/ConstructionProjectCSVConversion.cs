@@ -350,8 +350,8 @@ namespace Nortavex.Connectivity.DataImport
 		
         /// <summary>
         /// Costs arrive in millions and are written out in units. For example, "2.5" becomes
-        /// "2500000.0", because decimal keeps the scale of its input. Parsing uses the current
-        /// culture, while the output is written invariant.
+        /// "2500000.0", because decimal keeps the scale of its input. Parsing and output are both
+        /// invariant.
         /// </summary>
         private String GetCostValue(String cost) {
             String ret = "";
@@ -360,7 +360,7 @@ namespace Nortavex.Connectivity.DataImport
 					ret="";
 				}
 				else {
-					Decimal value=Decimal.Parse(cost);
+					Decimal value=Decimal.Parse(cost, NumberStyles.Number, CultureInfo.InvariantCulture);
 					value*=1000000;
 					ret=value.ToString(NumberFormatInfo.InvariantInfo);
 				}
