@@ -67,6 +67,35 @@ namespace Nortavex.Connectivity.DataImport.Business.Tests
 		}
 
 		[Fact]
+		public void Baublatt_developer_gives_its_company_address_and_contact_person_from_their_columns()
+		{
+			var row = Enumerable.Repeat("", 175).ToArray();
+			row[0] = "B-7"; row[66] = "Neubau Werkhof";
+			row[77] = "1"; row[78] = "4"; // basement floors, attic floors
+			row[1] = "A-9"; row[2] = "Firma"; row[4] = "Bau AG"; // developer 1: id, salutation, name
+			row[6] = "Werkstrasse 5"; row[7] = "Postfach 12"; row[8] = "3000"; row[9] = "Bern"; row[10] = "1";
+			row[12] = "031 123"; row[15] = "info@bau.example"; row[16] = "https://bau.example";
+			row[17] = "Herr Max Muster"; // contact person
+			var config = new DataImportConfig(new XElement("Import", new XAttribute("name", "Test"),
+				new XElement("Gateway", new XAttribute("name", "ConstructionProjects")),
+				new XElement("Reader", new XAttribute("name", "File")),
+				new XElement("Conversion", new XAttribute("name", "ConstructionProjectCSVConversion"))));
+			var conversion = new ConstructionProjectCSVConversion(config);
+			var text = string.Join(";", Enumerable.Range(0, row.Length).Select(i => "C" + i)) + "\n" + string.Join(";", row) + "\n";
+			conversion.SetInputData(new MemoryStream(Encoding.UTF8.GetBytes(text)));
+
+			Assert.True(conversion.Convert());
+
+			var project = conversion.XMLData.Root.Elements("project").Single();
+			var company = project.Element("companyrole").Element("company");
+			Assert.Equal("Bau AG|Werkstrasse 5|Postfach 12|3000|Bern|1|031 123|info@bau.example|https://bau.example",
+				string.Join("|", new[] { "name1", "street", "pobox", "postcode", "town", "language_id", "phone", "email", "website" }.Select(a => (string)company.Attribute(a))));
+			var contact = project.Element("contactrole").Element("contact");
+			Assert.Equal("Herr|Max Muster|1", (string)contact.Attribute("salutation_name") + "|" + (string)contact.Attribute("lastname") + "|" + (string)contact.Attribute("language_id"));
+			Assert.Equal("4|1", (string)project.Attribute("storeys") + "|" + (string)project.Attribute("storeysbelow"));
+		}
+
+		[Fact]
 		public void Bindexis_cost_and_date_that_do_not_parse_are_left_empty_and_reported()
 		{
 			var row = Row();
