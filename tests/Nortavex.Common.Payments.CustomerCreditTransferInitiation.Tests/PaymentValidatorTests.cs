@@ -67,6 +67,21 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Tests
             Assert.Contains(expected, message);
         }
 
+        [Theory]
+        [InlineData("Debtor")]
+        [InlineData("Creditor")]
+        public void PaymentWithoutAnAccountGivesTheMissingAccountError(string account)
+        {
+            var item = Payments.Sepa();
+            if (account == "Debtor")
+                item.Debtor = null;
+            else
+                item.Creditor = null;
+
+            var error = Assert.Single(Validate(item));
+            Assert.Equal(account, Assert.IsType<ArgumentNullException>(error).ParamName);
+        }
+
         [Fact]
         public void EmptyMessageGivesOnlyTheEmptyError()
         {
