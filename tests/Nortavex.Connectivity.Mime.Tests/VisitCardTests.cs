@@ -88,10 +88,10 @@ namespace Nortavex.Connectivity.Mime.Tests
 			Assert.Equal(new[] { "Anna", "Muster; Meier", "Frau", "Dr.", "Muster AG", "Einkauf", "Leiterin" },
 				Array.ConvertAll(new[] { "FirstName", "LastName", "Salutation", "Title", "Company_Name", "Company_Department", "Company_Function" },
 					f => Value(contact, f)));
-			// The card's private address is the contact's address; its business address (no type) is
-			// not a work address, so the company address stays empty.
+			// The card's private address is the contact's address; its business address (a work
+			// address) is the company address.
 			Assert.Equal("Gartenweg 3|Zürich|8000", Value(contact, "Street") + "|" + Value(contact, "City") + "|" + Value(contact, "PostalCode"));
-			Assert.Equal("", Value(contact, "Company_Street"));
+			Assert.Equal("Industriestrasse 1|Bern|3000", Value(contact, "Company_Street") + "|" + Value(contact, "Company_City") + "|" + Value(contact, "Company_PostalCode"));
 			Assert.Equal("anna@muster.example|anna@home.example", Value(contact, "Company_Email1") + "|" + Value(contact, "Email1"));
 			Assert.Equal("031 111|031 222|031 333", Value(contact, "Company_Phone1") + "|" + Value(contact, "Company_Phone2") + "|" + Value(contact, "Company_Fax1"));
 			Assert.Equal("044 444|044 555", Value(contact, "Phone1") + "|" + Value(contact, "Fax1"));
