@@ -83,7 +83,7 @@ namespace Nortavex.Connectivity.Mime.Tests
 			Assert.Equal("bob@example.org; carl@example.org", email.Properties["Activity_To"].ValueAsString);
 			Assert.Equal("dora@example.org", email.Properties["Runtime_Cc"].ValueAsString);
 			Assert.Equal("abc.123@example.org", email.Properties["Activity_UID"].ValueAsString);
-			Assert.Equal(502L, email.Properties["Activity_Priority_Dimension_ID"].ValueAsInt64);
+			Assert.Equal(BS.Common.Dimensions.PriorityHigh.Id, email.Properties["Activity_Priority_Dimension_ID"].ValueAsInt64);
 			Assert.Contains("the offer is attached.", email.Properties["Activity_Remarks"].ValueAsString);
 
 			var back = new MailMessage();
