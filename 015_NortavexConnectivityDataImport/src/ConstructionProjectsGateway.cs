@@ -670,9 +670,9 @@ VALUES (@1, {0}, {1})", m_FormatType, projectId), externalId);
                 {
                     dTryParse = 0;
 
-                    // Values that do not parse as decimals in the current culture are skipped
-                    // without an error.
-                    if (decimal.TryParse(data.Attribute("wo_ext_cost_from").Value, out dTryParse))
+                    // Values that do not parse as invariant decimals (as the conversions write them) are
+                    // skipped without an error.
+                    if (decimal.TryParse(data.Attribute("wo_ext_cost_from").Value, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out dTryParse))
                         ImportProperty(bItem.Properties["Baublatt_Construction_CostFrom"], (dTryParse / 1000000).ToString());
                 }
 
@@ -681,7 +681,7 @@ VALUES (@1, {0}, {1})", m_FormatType, projectId), externalId);
                 {
                     dTryParse = 0;
 
-                    if (decimal.TryParse(data.Attribute("wo_ext_cost_to").Value, out dTryParse))
+                    if (decimal.TryParse(data.Attribute("wo_ext_cost_to").Value, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out dTryParse))
                         ImportProperty(bItem.Properties["Baublatt_Construction_CostTo"], (dTryParse / 1000000).ToString());
                 }
             }
@@ -692,7 +692,7 @@ VALUES (@1, {0}, {1})", m_FormatType, projectId), externalId);
                 {
                     dTryParse = 0;
 
-                    if (decimal.TryParse(data.Attribute("value").Value, out dTryParse))
+                    if (decimal.TryParse(data.Attribute("value").Value, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out dTryParse))
                     {
                         ImportProperty(bItem.Properties["Baublatt_Construction_CostFrom"], (dTryParse / 1000000).ToString());
                         bItem.Properties["Baublatt_Construction_CostTo"].ManagedValue = bItem.Properties["Baublatt_Construction_CostFrom"].Value;
