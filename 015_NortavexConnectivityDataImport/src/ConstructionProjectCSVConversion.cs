@@ -194,9 +194,9 @@ namespace Nortavex.Connectivity.DataImport
                     project.Add(new XAttribute("wo_ext_cost_to", GetCostValue(m_Items[74])));
                     project.Add(new XAttribute("structures", m_Items[75]));
                     project.Add(new XAttribute("apartments", m_Items[76]));
-                    // storeys takes column 78 and storeysbelow takes column 77.
+                    // storeys takes column 78 and storeysbellow (as the gateway reads it) takes column 77.
                     project.Add(new XAttribute("storeys", m_Items[78]));
-                    project.Add(new XAttribute("storeysbelow", m_Items[77]));
+                    project.Add(new XAttribute("storeysbellow", m_Items[77]));
                     project.Add(new XAttribute("parkingspaces", m_Items[79]));
                     project.Add(new XAttribute("sitearea", m_Items[82]));
                     project.Add(new XAttribute("volume", m_Items[83]));

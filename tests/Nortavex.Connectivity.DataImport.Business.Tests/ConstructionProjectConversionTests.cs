@@ -92,7 +92,7 @@ namespace Nortavex.Connectivity.DataImport.Business.Tests
 				string.Join("|", new[] { "name1", "street", "pobox", "postcode", "town", "language_id", "phone", "email", "website" }.Select(a => (string)company.Attribute(a))));
 			var contact = project.Element("contactrole").Element("contact");
 			Assert.Equal("Herr|Max Muster|1", (string)contact.Attribute("salutation_name") + "|" + (string)contact.Attribute("lastname") + "|" + (string)contact.Attribute("language_id"));
-			Assert.Equal("4|1", (string)project.Attribute("storeys") + "|" + (string)project.Attribute("storeysbelow"));
+			Assert.Equal("4|1", (string)project.Attribute("storeys") + "|" + (string)project.Attribute("storeysbellow"));
 		}
 
 		[Fact]
