@@ -71,17 +71,18 @@ namespace Nortavex.Business.Sales.Rental
 		/// Without a calendar no holidays are subtracted. Holidays that fall on a weekend are
 		/// skipped because work days already exclude them.
 		/// </summary>
-		public int GetNumberOfHolidaysToDate(DateTime toDate)
+		public int GetNumberOfHolidaysToDate(DateTime toDate) => GetWorkDayHolidaysToDate(toDate).Count();
+
+		private IEnumerable<NamedDateTimeInterval> GetWorkDayHolidaysToDate(DateTime toDate)
 		{
 			if (employeeCalendar == null)
 			{
-				return 0;
+				return Enumerable.Empty<NamedDateTimeInterval>();
 			}
 
 			return employeeCalendar
 				.GetHolidays(RentalInterval.Start, toDate)
-				.Where(x => !x.Start.IsWeekEnd())
-				.Count();
+				.Where(x => !x.Start.IsWeekEnd());
 		}
 		/// <summary>
 		/// Only primary service day items count. An empty list gives 0 through the nullable sum.
@@ -102,18 +103,9 @@ namespace Nortavex.Business.Sales.Rental
 			GetNumberOfPauseDaysToDate(toDate) +
 			GetNumberOfHolidaysInPausesToDate(toDate);
 
-		private int GetNumberOfHolidaysInPausesToDate(DateTime toDate)
-		{
-			if (employeeCalendar == null)
-			{
-				return 0;
-			}
-
-			return employeeCalendar
-				.GetHolidays(RentalInterval.Start, toDate)
-				.Where(x => !x.Start.IsWeekEnd())
+		private int GetNumberOfHolidaysInPausesToDate(DateTime toDate) =>
+			GetWorkDayHolidaysToDate(toDate)
 				.Count(x => PauseIntervals.Where(p => !p.IsEmpty).Select(p => GetPauseDays(p, toDate))
 					.Any(p => x.Start.Date >= p.Start.Date && x.Start.Date <= p.End));
-		}
 	}
 }
