@@ -404,15 +404,17 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
                     if (OnDuplicatedContact == null)
                     {
                         ts.Verbose("Skipping duplicate contacts check because OnDuplicatedContact is null");
-                        return contactUniqueId;
                     }
-                    var arg = new Business.CRM.Accounts.ContactExistsEventArgs(
-                        biAccountContact.ID, duplicates, model);
-                    OnDuplicatedContact(this, arg);
-                    // If the user does not cancel, the selected existing contact's id is returned
-                    // instead of the imported one.
-                    if (!arg.Cancel)
-                        contactUniqueId = arg.SelectedId;
+                    else
+                    {
+                        var arg = new Business.CRM.Accounts.ContactExistsEventArgs(
+                            biAccountContact.ID, duplicates, model);
+                        OnDuplicatedContact(this, arg);
+                        // If the user does not cancel, the selected existing contact's id is returned
+                        // instead of the imported one.
+                        if (!arg.Cancel)
+                            contactUniqueId = arg.SelectedId;
+                    }
                 }
                 else
                 {
