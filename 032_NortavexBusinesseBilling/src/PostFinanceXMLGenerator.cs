@@ -392,7 +392,7 @@ namespace Nortavex.Business.eBilling
                 summary.AppendChild(xmlDiscount);
 
                 // summary/discount
-                AppendChildNode(xmlDiscount, "Rate", discountPercent.ToString());
+                AppendChildNode(xmlDiscount, "Rate", discountPercent.ToString(CultureInfo.InvariantCulture));
                 AppendChildNode(xmlDiscount, "Days", daysToPayWithDiscount.ToString());
             }
 
