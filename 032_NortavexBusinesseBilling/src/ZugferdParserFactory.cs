@@ -33,9 +33,9 @@ namespace Nortavex.Business.eBilling
 
             var suitableParsers = new List<IEBillingParser>();
 
-            // The string is re-encoded as UTF-8 bytes before loading, so each parser checks the
+            // The string is loaded once through a text reader, so each parser checks the
             // same parsed document.
-            using (var sr = new MemoryStream(Encoding.UTF8.GetBytes(xmlDoc)))
+            using (var sr = new StringReader(xmlDoc))
             {
                 var doc = XDocument.Load(sr);
 
