@@ -481,7 +481,7 @@ namespace Nortavex.Controls.Activities
         /// <param name="e">Information about the tile click event.</param>
         private async void kanbanView_ItemDoubleClick(object sender, DevExpress.XtraGrid.Views.Tile.TileViewItemClickEventArgs e)
         {
-            if (info.ItemClickFunc != null)
+            if (info.OpenItemFunc != null)
             {
                 var field = (sender as TileView).GetFocusedRow() as MyKanbanActivityItemInfo;
 
