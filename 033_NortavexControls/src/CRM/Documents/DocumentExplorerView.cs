@@ -529,9 +529,9 @@ namespace Nortavex.Controls.CRM.Documents
             }
             else
             {
-                // Horizontal mode, used by the List style, compares Value with Maximum directly
-                // and does not subtract any visible extent.
-                if (scroll.Value == scroll.Maximum)
+                // Horizontal mode, used by the List style, fires when the thumb reaches its
+                // rightmost position, that is Maximum minus LargeChange plus one.
+                if (scroll.Value == scroll.Maximum - scroll.LargeChange + 1)
                 {
                     isCornerDistance = true;
                 }
@@ -656,11 +656,12 @@ namespace Nortavex.Controls.CRM.Documents
                         var dataRows = new List<DataRow>();
                         dataRows.Add(dataRow);
                         var newRow = info.documentExplorerViewController.ProcessDocumentData(dataRows).FirstOrDefault();
-                        // An item already present with the same key is left untouched and is not
-                        // replaced. Only keys unknown to the bound list are appended.
+                        // An item already present with the same key is replaced in place. Only
+                        // keys unknown to the bound list are appended.
                         var updatedItem = viewList.Where(k => k.ItemId.Id.Equals(dataRowKey)).FirstOrDefault();
                         if (updatedItem != null)
                         {
+                            viewList[viewList.IndexOf(updatedItem)] = newRow;
                             return;
                         }
                         viewList.Add(newRow);
