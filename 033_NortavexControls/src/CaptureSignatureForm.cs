@@ -188,11 +188,10 @@ namespace Nortavex.Controls
                 // check to see if this is the end of a line.
                 if (points[i].IsEmpty || (i == (points.Length - 1)))
                 {
-                    // Check to see if there are enough points to use the DrawCurve method (at least 3 points)
-                    int pointCount = i - currentLineStart - 2;
+                    // Check to see if there are enough points to use the DrawCurve method (at least 2 points)
+                    int pointCount = (points[i].IsEmpty ? i - 1 : i) - currentLineStart;
                     // DrawCurve segments here start at currentLineStart; with a separator at index
-                    // 10 and the stroke starting at 0, pointCount is 8, covering points 0..8 and
-                    // leaving point 9 undrawn, and strokes of three or fewer points are skipped.
+                    // 10 and the stroke starting at 0, pointCount is 9, covering points 0..9.
                     if (pointCount > 0)
                     {
                         g.DrawCurve(blackPen, points, currentLineStart, pointCount, 0f);
