@@ -18,6 +18,8 @@ namespace Nortavex.Controls.CompanySite
 
 		private ComboBoxEdit siteEdit;
 
+		private int siteRefreshVersion;
+
 		protected override Icon GetFormIcon()
 		{
 			return null;
@@ -98,11 +100,16 @@ namespace Nortavex.Controls.CompanySite
 			}
 
 			siteEdit.Properties.Items.Clear();
+			int version = ++siteRefreshVersion;
 
 			ICollection<EntityInfo> sites = null;
 			// With no company selected, sites are requested for id 0.
 			int? companyId = (companyEdit.EditValue as EntityInfo)?.Id;
 			await InteractiveContext.ExecuteAsInteractiveAsync(async i => sites = (await Model.GetSitesFunc(i, companyId ?? 0)).ToList());
+			if (version != siteRefreshVersion)
+			{
+				return;
+			}
 
 			foreach (var site in sites)
 			{
