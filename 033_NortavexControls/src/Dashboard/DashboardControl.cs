@@ -482,6 +482,10 @@ namespace Nortavex.Controls.Dashboard
             // The completion is marshalled to the form's thread because it touches the viewer and
             // toolbar; clearing the cached text forces the label to be queried again.
             Container?.GetForm().Invoke(new MethodInvoker(() => { 
+                if (_dashboardViewerControl == null)
+                {
+                    return;
+                }
                 _CubeLastRefreshText = null;
                 _dashboardViewerControl.ReloadData();
                 AddCubeRefreshLabel(ToolBar);
