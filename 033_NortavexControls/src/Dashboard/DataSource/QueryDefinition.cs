@@ -214,7 +214,7 @@ namespace Nortavex.Controls.Dashboard.DataSource
 			StringBuilder stringBuilder = new StringBuilder(SqlSelect);
 			if (!string.IsNullOrWhiteSpace(SqlWhere))
 			{
-				stringBuilder.Append(" WHERE ").Append(SqlWhere);
+				stringBuilder.Append(" WHERE (").Append(SqlWhere).Append(")");
 			}
 			if (!string.IsNullOrWhiteSpace(whereFilterSql))
 			{
