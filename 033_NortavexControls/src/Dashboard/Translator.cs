@@ -81,7 +81,7 @@ namespace Nortavex.Controls.Dashboard
 		{
 			// Restore looks captions up by their translated text. If two originals share one
 			// translation, only the first original is kept, so both are restored to it.
-			if (m_TranslatedCaptions.ContainsKey(item.Name))
+			if (item.Name != null && m_TranslatedCaptions.ContainsKey(item.Name))
 			{
 				item.Name = m_TranslatedCaptions[item.Name];
 			}
