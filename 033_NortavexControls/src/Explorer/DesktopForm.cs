@@ -112,12 +112,10 @@ namespace Nortavex.Controls.Explorer
                     panel.Visibility = DockVisibility.Hidden;
                 }
 
-                // Only hiding changes the flag, and RefreshItems then skips this widget. Showing a
-                // panel does not set IsVisible back.
+                // The flag follows the panel's visibility, and RefreshItems skips hidden widgets.
                 panel.VisibilityChanged += (s, e) =>
                 {
-                    if (e.Visibility != DockVisibility.Hidden) return;
-                    item.IsVisible = false;
+                    item.IsVisible = e.Visibility != DockVisibility.Hidden;
                 };
 
                 desktopItems.Add(panel.Name, item);
