@@ -141,12 +141,12 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer
                 FieldName = "ContactFLName"
             });
 
-            // The hh pattern gives 12-hour time with no AM/PM marker, so 14:30 shows as 02:30.
+            // The HH pattern gives 24-hour time, so 14:30 shows as 14:30.
             cardView.AddColumn(new AddColumnInfo
             {
                 Caption = new ColumnCaptionInfo { Text = info.StartCaption },
                 FieldName = "Start",
-                DisplayFormat = new DisplayFormatInfo() { FormatTypeName = FormatType.DateTime.ToString(), FormatString = "dd.MM.yyyy - hh:mm" }
+                DisplayFormat = new DisplayFormatInfo() { FormatTypeName = FormatType.DateTime.ToString(), FormatString = "dd.MM.yyyy - HH:mm" }
             });
 
             cardView.AddColumn(new AddColumnInfo
