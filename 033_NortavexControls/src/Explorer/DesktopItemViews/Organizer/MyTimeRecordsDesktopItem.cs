@@ -105,10 +105,9 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer
                     .ToList().FirstOrDefault();
                 if (firstPeriod != null)
                 {
-                    // Only the Ticks of Start and End are used, so a DateTime with a date part
-                    // yields a span over a day long.
-                    workTime = new TimeOfDayInterval(new TimeSpan(firstPeriod.Start.Ticks), 
-                        new TimeSpan(firstPeriod.End.Ticks));
+                    // Only the time of day of Start and End is used; the date part is ignored.
+                    workTime = new TimeOfDayInterval(new TimeSpan(firstPeriod.Start.TimeOfDay.Ticks), 
+                        new TimeSpan(firstPeriod.End.TimeOfDay.Ticks));
                 }
 
 
