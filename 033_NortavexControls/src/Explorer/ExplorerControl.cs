@@ -407,6 +407,10 @@ namespace Nortavex.Controls.Explorer
 
         internal void ShowNotificationCenter()
         {
+            if (this.notificationCenterLayoutControl == null)
+            {
+                return;
+            }
             this.notificationCenterLayoutControl.Visible = this.notificationCenterVisible;
         }
 
