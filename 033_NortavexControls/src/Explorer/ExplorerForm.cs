@@ -563,10 +563,14 @@ namespace Nortavex.Controls.Explorer
             {
                 if (this.ExplorerSettings != null)
                 {
-                    this.ExplorerSettings.WindowState = this.WindowState;
+                    if (this.WindowState != FormWindowState.Minimized)
+                    {
+                        this.ExplorerSettings.WindowState = this.WindowState;
+                    }
+
                     // Size is only stored in the normal state; a maximized window's size is the
                     // screen size and would replace the restore size kept earlier.
-                    if (this.WindowState != FormWindowState.Maximized)
+                    if (this.WindowState == FormWindowState.Normal)
                     {
                         this.ExplorerSettings.WindowSize = this.Size;
                     }
