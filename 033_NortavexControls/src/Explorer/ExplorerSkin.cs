@@ -74,7 +74,7 @@ namespace Nortavex.Controls.Explorer
             DevExpress.XtraEditors.Repository.RepositoryItemButtonEdit repositoryItemButtonEdit = new DevExpress.XtraEditors.Repository.RepositoryItemButtonEdit();
             // Each row is a NavBarItem; the SmallImage and Caption columns and OnRowClick all rely
             // on that type.
-            control.DataSource = group.ItemLinks.Select(x => x.Item);
+            control.DataSource = group.ItemLinks.Select(x => x.Item).ToList();
             control.MainView = bandedGridView;
             control.Name = "gridControl";
             control.RepositoryItems.AddRange(new DevExpress.XtraEditors.Repository.RepositoryItem[] {repositoryItemPictureEdit,repositoryItemButtonEdit});
