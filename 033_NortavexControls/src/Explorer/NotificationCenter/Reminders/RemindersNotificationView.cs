@@ -41,8 +41,9 @@ namespace Nortavex.Controls.Explorer.NotificationCenter.Reminders
             this.interactiveContext = interactiveContext;
             this.changeCountAction = changeCountAction;
 
-            // This lambda is never removed, so each GetControl call adds another refresh handler.
-            info.OnRefreshItems += async () => { await RefreshItems(); };
+            // The refresh handler is removed first, so repeated GetControl calls keep a single one.
+            info.OnRefreshItems -= OnRefreshItemsRequested;
+            info.OnRefreshItems += OnRefreshItemsRequested;
             info.OnRefreshItem += RemoveViewItemIfExists;
 
             await RefreshItems();
@@ -120,6 +121,11 @@ namespace Nortavex.Controls.Explorer.NotificationCenter.Reminders
             }
         }
 
+        private async void OnRefreshItemsRequested()
+        {
+            await RefreshItems();
+        }
+
         private async Task RefreshItems()
         {
             await interactiveContext.ExecuteAsInteractiveAsync(async (i) =>
@@ -142,6 +148,7 @@ namespace Nortavex.Controls.Explorer.NotificationCenter.Reminders
             if (disposing)
             {
                 info.OnRefreshItem -= RemoveViewItemIfExists;
+                info.OnRefreshItems -= OnRefreshItemsRequested;
             }
             base.Dispose(disposing);
         }
