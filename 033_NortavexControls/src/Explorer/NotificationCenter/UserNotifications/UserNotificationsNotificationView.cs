@@ -42,8 +42,8 @@ namespace Nortavex.Controls.Explorer.NotificationCenter.UserNotifications
             this.changeCountAction = changeCountAction;
 
             // Each call adds another subscription, so calling GetControl twice doubles the
-            // refreshes; only the OnRefreshItem handler is removed in Dispose.
-            info.OnRefreshItems += async () => { await RefreshItems(); };
+            // refreshes; both handlers are removed in Dispose.
+            info.OnRefreshItems += RefreshItemsHandler;
             info.OnRefreshItem += RemoveViewItemIfExists;
 
             // Loads the items and count before the control exists; the model is set only later,
@@ -117,6 +117,11 @@ namespace Nortavex.Controls.Explorer.NotificationCenter.UserNotifications
             }
         }
 
+        private async void RefreshItemsHandler()
+        {
+            await RefreshItems();
+        }
+
         private async Task RefreshItems ()
         {
             await interactiveContext.ExecuteAsInteractiveAsync(async (i) =>
@@ -143,6 +148,7 @@ namespace Nortavex.Controls.Explorer.NotificationCenter.UserNotifications
             if (disposing)
             {
                 info.OnRefreshItem -= RemoveViewItemIfExists;
+                info.OnRefreshItems -= RefreshItemsHandler;
             }
             base.Dispose(disposing);
         }
