@@ -200,7 +200,7 @@ namespace Nortavex.Controls.Explorer
         /// </summary>
         private void OnEditValueChanged(object sender, EventArgs e)
         {
-            if(sender is SearchLookUpEdit searchBox && e is ChangingEventArgs args && args.NewValue is SearchItem item)
+            if(sender is SearchLookUpEdit searchBox && searchBox.EditValue is SearchItem item)
             {
                 searchBox.Text = item.Caption;
                 var id = item.ViewId;
