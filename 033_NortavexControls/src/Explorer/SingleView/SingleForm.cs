@@ -101,7 +101,7 @@ namespace Nortavex.Controls.Explorer.SingleView
         }
 
         /// <summary>
-        /// async void: e.Cancel is set after awaiting the save, and WinForms only honors Cancel if
+        /// async void: e.Cancel is set before awaiting the save, since WinForms only honors Cancel if
         /// it is set before the first real await returns control.
         /// </summary>
         private async void SingleForm_FormClosing(object sender, FormClosingEventArgs e)
@@ -116,6 +116,10 @@ namespace Nortavex.Controls.Explorer.SingleView
             singleViewUserSettings.FormSize = this.Size;
             singleViewUserSettings.FormStateName = this.WindowState.ToString();
 
+            bool cancel = false;
+            interactiveContext.ExecuteAsInteractive(i => { cancel = singleFormInfo.ViewClosingFunc(i); });
+            e.Cancel = cancel;
+
             await interactiveContext.ExecuteAsInteractiveAsync(async (i) =>
             {
                 var saveTask = singleFormInfo.SaveFormSettingsFunc?.Invoke(i, singleViewUserSettings);
@@ -123,7 +127,6 @@ namespace Nortavex.Controls.Explorer.SingleView
                 {
                     await saveTask;
                 }
-                e.Cancel = singleFormInfo.ViewClosingFunc(i);
             });
         }
     }
