@@ -131,7 +131,7 @@ namespace Nortavex.Controls
         public static string DeleteJavaScript(string html)
         {
             // create a Regex expression to search the java script
-            Regex r = new Regex(@"<script type=""text/javascript"">(.*?)</script>");
+            Regex r = new Regex(@"<script type=""text/javascript"">(.*?)</script>", RegexOptions.Singleline);
             // remove all the java script markup string in the html content
             return r.Replace(html, "");
         }
