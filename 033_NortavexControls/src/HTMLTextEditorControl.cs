@@ -1413,7 +1413,7 @@ namespace Nortavex.Controls {
                         	{                        
                             	string content = TextEditor.Text;
 
-                            	if (item.RequiresInlineImages(m_PropName) == false)
+                            	if (item != null && item.RequiresInlineImages(m_PropName) == false)
                             	{
                                 	// Extracts images from content html source
                                 	string pattern = "<img.*?src=\".*?\"";
@@ -1510,7 +1510,7 @@ namespace Nortavex.Controls {
                             }
                             else
                             {
-                                if (item.RequiresInlineImages(m_PropName))
+                                if (item != null && item.RequiresInlineImages(m_PropName))
                                 {
                                     HtmlDocumentExporterOptions options = TextEditor.Options.Export.Html;
 
@@ -1534,7 +1534,7 @@ namespace Nortavex.Controls {
                                     // Uses its own options object, so the inline CSS and body root
                                     // choices here do not affect the editor's shared export
                                     // options.
-                                    if (item.InlineCssStyles(m_PropName))
+                                    if (item != null && item.InlineCssStyles(m_PropName))
                                     {
                                         // ControlMode is Viewer, or Editor
                                         uriProvider = new SaveImagesToFilesUriProvider(m_TempPath, false);
@@ -1561,7 +1561,7 @@ namespace Nortavex.Controls {
                                     // so this must come after the export call.
                                     Dictionary<string, byte[]> imagesAsDictionary = uriProvider.GetImages();
                                     
-                                    item.SetEmbeddedImages(m_PropName, imagesAsDictionary);
+                                    item?.SetEmbeddedImages(m_PropName, imagesAsDictionary);
                                 }
                             }
 					}
