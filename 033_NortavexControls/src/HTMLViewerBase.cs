@@ -269,6 +269,7 @@ namespace Nortavex.Controls
 					{
 					this.Document.OpenNew(true);
 					this.Document.Write(html);
+					this.FirstNavigate = false;
 					}
 
 				m_CurrentHtml = html;
@@ -298,6 +299,8 @@ namespace Nortavex.Controls
 		/// </summary>
 		protected override void OnVisibleChanged(System.EventArgs e)
 		{
+			base.OnVisibleChanged(e);
+
 			if (this.AllowWebBrowserDrop == true && this.Visible == true)
 				{
 				this.AllowWebBrowserDrop = false;
@@ -639,7 +642,8 @@ namespace Nortavex.Controls
 				extension = Path.GetExtension(imgUrl);
 			}
 			// For ".png" this yields "png files (*.png)|*.png".
-			dlg.Filter = extension.Substring(1) + " files (*" + extension + ")|*" + extension;
+			if (!String.IsNullOrEmpty(extension))
+				dlg.Filter = extension.Substring(1) + " files (*" + extension + ")|*" + extension;
 			dlg.FilterIndex = 2;
 			dlg.RestoreDirectory = true;
 
