@@ -664,8 +664,8 @@ namespace Nortavex.Controls
         /// <value>The caption key.</value>
         public string CaptionKey
         {
-            get;
-            set;
+            get { return this.m_CaptionKey; }
+            set { this.m_CaptionKey = value; }
         }
         /// <summary>
         /// gets / sets the width of the control's caption in pixels or percent
