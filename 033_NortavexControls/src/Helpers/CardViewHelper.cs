@@ -86,22 +86,25 @@ namespace Nortavex.Controls.Helpers
             // instead of storing a value.
             repoItemImageComboBox1.EditValueChanging += async (s, e) =>
             {
-                // A null or foreign value gives a null delegate, and it is still invoked for every
-                // selected row.
+                // A null or foreign value gives a null delegate, and nothing is run for it.
                 Func<OblaTec.BW2Browser.IInteractive, TItem, System.Threading.Tasks.Task> action = e.NewValue as Func<OblaTec.BW2Browser.IInteractive, TItem, System.Threading.Tasks.Task>;
+                if (action == null)
+                {
+                    return;
+                }
                 int[] selectedRowHandels = view.GetSelectedRows();
                 // Rows are read from the view's selection, not only the card whose button was
                 // clicked, so one choice applies to every selected card.
                 List<TItem> itemsList = selectedRowHandels.Select(x => (TItem)(object)view.GetRow(x)).ToList();
+                // Resetting the new value leaves the cell empty, so choosing the same action again
+                // raises the event again.
+                e.NewValue = null;
                 foreach (var item in itemsList)
                 {
                     // Items run one after another; each waits for the previous one to finish.
                     await interactiveContext.ExecuteAsInteractiveAsync(async i => await action(i, item));
                 }
                 view.ClearSelection();
-                // Resetting the new value leaves the cell empty, so choosing the same action again
-                // raises the event again.
-                e.NewValue = null;
             };
             int index = 0;
             foreach (var itemAction in itemActions)
