@@ -9,17 +9,17 @@ namespace Nortavex.Controls.Helpers
     public static class HyperLabelHelper
     {
         /// <summary>
-        /// The host ends up holding a scrolling panel around a single top-docked label.
+        /// The host ends up holding a scrolling panel around a single auto-sized label.
         /// </summary>
         public static void InitHyperTextControl(this AnyWindowsControl host, string text)
         {
             var label = new HyperLabelControl()
             {
                 Text = text,
-                AutoSizeMode = LabelAutoSizeMode.Vertical,
-                Dock = DockStyle.Top
+                AutoSizeMode = LabelAutoSizeMode.Horizontal,
+                Dock = DockStyle.None
             };
-            // With NoWrap and vertical autosize, long lines stay on one row, and the panel's
+            // With NoWrap and horizontal autosize, long lines stay on one row, and the panel's
             // AutoScroll makes them reachable.
             label.Appearance.TextOptions.WordWrap = WordWrap.NoWrap;
 
