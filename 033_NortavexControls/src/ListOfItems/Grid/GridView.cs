@@ -752,7 +752,9 @@ namespace Nortavex.Controls.ListOfItems.Grid
 			// the data is replaced.
 			selectedKeyValues =
 				View.GetSelectedRows()
-					.Select(i => View.GetDataRow(i)[rowKeyFieldName])
+					.Select(i => View.GetDataRow(i))
+					.Where(r => r != null)
+					.Select(r => r[rowKeyFieldName])
 					.ToList();
 		}
 
