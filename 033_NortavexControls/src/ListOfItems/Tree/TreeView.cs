@@ -161,7 +161,7 @@ namespace Nortavex.Controls.ListOfItems.Tree
 				column.FieldNameSort = column.FieldName;
 				column.SortMode = ColumnSortMode.DisplayText;
 				column.FieldName = string.Format("{0}{1}", DestinationUnboundFieldNamePrefix, column.AbsoluteIndex);
-				column.UnboundType = UnboundColumnType.Bound;
+				column.UnboundType = UnboundColumnType.String;
 				// Each such column adds its own handler, so every handler checks the column and
 				// leaves other columns' values alone.
 				view.CustomUnboundColumnData += 
@@ -322,8 +322,6 @@ namespace Nortavex.Controls.ListOfItems.Tree
 
 				try
 				{
-					view.RestoreLayoutFromStream(stream);
-
 					// Only rules added through AddFormatRule are kept; any other rules loaded from
 					// the stream are dropped.
 					var formatRulesCopy = new List<TreeListFormatRule>();
@@ -339,6 +337,8 @@ namespace Nortavex.Controls.ListOfItems.Tree
 						}
 					}
 				
+					view.RestoreLayoutFromStream(stream);
+
 					view.FormatRules.Clear();
 
 					if (!formatRulesCopy.IsEmpty()) 

@@ -7,5 +7,6 @@ namespace DevExpress.XtraTreeList.Data
     {
         Bound,
         Object,
+        String,
     }
 }
