@@ -520,9 +520,13 @@ namespace Nortavex.Controls
 					content = FormattedTextConverter.ConvertRtfToPlainText(content, false);
 				}
 
-				// A null or empty value leaves the current editor text as it is rather than
-				// clearing it.
+				// The converted text replaces the current editor text.
 				TextEditor.Text = content;
+			}
+			else
+			{
+				// A null or empty value clears the editor text.
+				TextEditor.Text = string.Empty;
 			}
 
 			// The spell check runs even when no text was loaded.
