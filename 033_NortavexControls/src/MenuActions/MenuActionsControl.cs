@@ -192,9 +192,8 @@ namespace Nortavex.Controls.MenuActions
                 }));
             }
 
-            // ToDictionary throws on duplicate keys, so the saved layout must not hold one key
-            // twice.
-            Dictionary<string, MenuActionsCustomizationLayoutItem> dict = result.ToDictionary(i => i.Key);
+            // A key held more than once in the saved layout is looked up through its first entry.
+            Dictionary<string, MenuActionsCustomizationLayoutItem> dict = result.GroupBy(i => i.Key).ToDictionary(g => g.Key, g => g.First());
 
             foreach (RibbonPage page in Pages)
             {
@@ -256,7 +255,12 @@ namespace Nortavex.Controls.MenuActions
         {
             interactiveContext.ExecuteAsInteractive((interactive) =>
             {
-                this.layout = layout;
+                this.layout = new MenuActionsCustomizationLayout();
+
+                if (layout != null)
+                {
+                    this.layout.AddRange(layout);
+                }
 
                 // An empty layout is stored but changes nothing that is shown.
                 if (this.layout.IsEmpty())
@@ -264,7 +268,7 @@ namespace Nortavex.Controls.MenuActions
                     return;
                 }
 
-                Dictionary<string, MenuActionsCustomizationLayoutItem> dict = this.layout.ToDictionary(i => i.Key);
+                Dictionary<string, MenuActionsCustomizationLayoutItem> dict = this.layout.GroupBy(i => i.Key).ToDictionary(g => g.Key, g => g.First());
 
                 BeginUpdate();
 
