@@ -128,12 +128,14 @@ namespace Nortavex.Controls.MenuActions.MenuItem
       items.Clear();
       var sourceKey = allItems.Keys.ElementAt(fromIndex).ToString();
       var source = new KeyValuePair<string, MenuActionsGroupInfo>(sourceKey, allItems[sourceKey]);
-      // After the source is removed, later positions shift down by one. Example: moving index 1 to
-      // index 3 inserts after the entry now at index 2.
-      if (fromIndex < toIndex)
-        toIndex--;
+      // After the source is removed, later positions shift down by one, so the source goes after
+      // the entry just before the target. Example: moving index 1 to index 3 inserts after the
+      // entry now at index 2; moving to index 0 puts the source first.
+      toIndex--;
 
       allItems.Remove(sourceKey);
+      if (toIndex == -1)
+        items.Add(source.Key, source.Value);
       var index = 0;
       // The source is added after the entry at toIndex. If toIndex is not reached, for example
       // past the last remaining index, the source is dropped from the dictionary.
