@@ -147,7 +147,7 @@ namespace Nortavex.Controls.MenuActions.MenuItem
             // Skips the rebuild when the menu structure hash is unchanged.
             if (hashCode == this.hashCode) return;
 
-            pages = getMenuActionsPagesFunc(this)?.ToList();
+            pages = getMenuActionsPagesFunc(this)?.ToList() ?? new List<MenuActionsPageInfo>();
 
             // The provider may adjust the pages before they are shown.
             if (menuProvider is IMenuProcessor menuProcessor)
