@@ -298,7 +298,7 @@ namespace Nortavex.Controls
             }
         }
 
-        public string CaptionKey { get; set; }
+        public string CaptionKey { get { return this.m_CaptionKey; } set { this.m_CaptionKey = value; } }
 
         public int CaptionWidth
         {
