@@ -139,18 +139,17 @@ namespace Nortavex.Controls.Preview.Account
             saveItemBarButtonItem.ItemClick += async (s, e) =>
             {
                 // HasChanged is set by the KeyDown handler on text edits. Changes made only
-                // through look-ups, selection edits, remarks or button edits leave it false, and
-                // then this click does nothing.
-                if (model.HasChanged)
+                // through look-ups, selection edits, remarks or button edits leave it false, so
+                // the model is also compared against the snapshot.
+                if (model.HasChanged || !model.Equals(sourceModel))
                 {
-                    // The snapshot is taken before the save runs, so a record the user saves and
-                    // then leaves is not offered for saving a second time. If the save fails, the
-                    // snapshot still matches and the pending edits are dropped without asking.
-                    sourceModel = model.Clone();
-
+                    // The snapshot is taken once the save has completed, so a record the user
+                    // saves and then leaves is not offered for saving a second time. If the save
+                    // fails, the snapshot is left as it was and the edits are still offered.
                     await interactiveContext.ExecuteAsInteractiveAsync(async (i) =>
                     {
                         await this.info.Controller.SaveItem(i, model);
+                        sourceModel = model.Clone();
                     });
                 }
             };
