@@ -30,7 +30,7 @@ namespace Nortavex.Controls.Preview
         private Form GetMainForm()
         {
             //Se c'è soltanto una istanza di ExplorerForm, usa quella come mainForm
-            if (Application.OpenForms.OfType<ExplorerForm>().SingleOrDefault() is Form singeForm)
+            if (Application.OpenForms.OfType<ExplorerForm>().Count() == 1 && Application.OpenForms.OfType<ExplorerForm>().First() is Form singeForm)
             {
                 return singeForm;
             }
