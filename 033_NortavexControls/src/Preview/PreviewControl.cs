@@ -97,6 +97,12 @@ namespace Nortavex.Controls.Preview
 				panel.Height = height.Value;
 			}
 
+			if (!isNewPanel && controls.TryGetValue(panel, out PreviewItemControl oldItemControl))
+			{
+				oldItemControl.Parent = null;
+				oldItemControl.Dispose();
+			}
+
 			// The preview content is created through controlFunc only when the panel is first
 			// painted, not when it is added.
 			PreviewItemControl previewItemControl = new PreviewItemControl();
