@@ -42,14 +42,17 @@ namespace Nortavex.Controls.Rule
             Enabled = false;
             // Loading waits for the handle so the awaited continuation resumes on the UI thread;
             // the control stays disabled until the name, condition and actions are bound.
-            HandleCreated += async (s, e) =>
+            EventHandler onHandleCreated = null;
+            onHandleCreated = async (s, e) =>
             {
+                HandleCreated -= onHandleCreated;
                 var taskResult = await getDataTaskFunc();
                 SetBindingForName(taskResult);
                 SetBindingForCondition(taskResult.Condition);
                 SetBindingForActions(taskResult.Actions);
                 Enabled = true;
             };
+            HandleCreated += onHandleCreated;
         }
 
         /// <summary>
