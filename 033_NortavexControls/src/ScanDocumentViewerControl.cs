@@ -377,6 +377,7 @@ namespace Nortavex.Controls {
             }
         }
         public void LoadImageFrame() {
+            if (m_PictureViewer.Image == null) return;
             try {
                 m_PictureViewer.Image.SelectActiveFrame(FrameDimension.Page, m_FrameIndex);
             } catch (Exception ex) {
@@ -385,7 +386,7 @@ namespace Nortavex.Controls {
         }
 
         public bool AutoDrawCaption { get { return false; } }
-        public string CaptionKey { get; set; }
+        public string CaptionKey { get { return m_CaptionKey; } set { m_CaptionKey = value; } }
         int m_CaptionWidth = 1;
         public int CaptionWidth {
             get {
