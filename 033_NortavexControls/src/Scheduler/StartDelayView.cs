@@ -40,8 +40,8 @@ namespace Nortavex.Controls.Scheduler
             item.ControlAlignment = System.Drawing.ContentAlignment.MiddleRight;
             item = layoutControl.AddItem(Model.Layout.DelayCaption, GetDelayControl(), item, InsertType.Bottom);
             item.ControlAlignment = System.Drawing.ContentAlignment.MiddleRight;
-            item = layoutControl.AddItem(new EmptySpaceItem(), item, InsertType.Bottom);
-            return item;
+            var spaceItem = layoutControl.AddItem(new EmptySpaceItem(), item, InsertType.Bottom);
+            return spaceItem;
         }
 
         private BaseEdit GetStartControl()
