@@ -48,9 +48,9 @@ namespace Nortavex.Controls.Scheduler
             {
                 result.Properties.MaxValue = Model.Layout.MaxValue.Value;
             }
-            // Calendar time editing is turned off only for the exact "G" mask; any other mask,
-            // including a date-only one, turns it on.
-            result.Properties.CalendarTimeEditing = Model.Layout.EditMask == "G" ? DefaultBoolean.False : DefaultBoolean.True;
+            // Calendar time editing is turned on only for the exact "G" mask; any other mask,
+            // including a date-only one, turns it off.
+            result.Properties.CalendarTimeEditing = Model.Layout.EditMask == "G" ? DefaultBoolean.True : DefaultBoolean.False;
             result.Properties.EditMask = Model.Layout.EditMask;
             result.Properties.ShowClear = false;
             result.Properties.Mask.UseMaskAsDisplayFormat = true;
