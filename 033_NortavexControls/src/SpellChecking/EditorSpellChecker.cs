@@ -128,9 +128,9 @@ namespace Nortavex.Controls.SpellChecking
             });
          }
 
-         // Two concurrent loads of the same uncached culture would both reach Add, and the second
-         // throws on the duplicate key.
-         spellCheckerDictionaries.Add(cultureCode, spellCheckerDictionary);
+         // Two concurrent loads of the same uncached culture may both reach this point; the later
+         // one replaces the cached entry.
+         spellCheckerDictionaries[cultureCode] = spellCheckerDictionary;
          AddDictionaries(control, spellCheckerDictionary);
       }
 
