@@ -299,7 +299,11 @@ namespace Nortavex.Controls.SpreadSheet
          get { return false; }
       }
 
-      public string CaptionKey { get; set; }
+      public string CaptionKey
+      {
+         get { return m_CaptionKey; }
+         set { m_CaptionKey = value; }
+      }
 
       public int CaptionWidth
       {
