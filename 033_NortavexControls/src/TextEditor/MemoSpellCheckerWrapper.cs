@@ -30,7 +30,7 @@ namespace Nortavex.Controls.TextEditor
         public void EnableSpellChecking(System.Windows.Forms.Control control, bool canCheckText)
         {
             // Only calls the setter on an actual change, avoiding redundant updates.
-            if (spellChecker.CanCheck(control) != canCheckText)
+            if (spellChecker.GetCanCheckText(control) != canCheckText)
             {
                 spellChecker.SetCanCheckText(control, canCheckText);
             }

@@ -158,7 +158,9 @@ namespace DevExpress.XtraSpellChecker
 			return FindMisspelledWords(text);
 		}
 
-		public bool CanCheck(Control control) => !canCheck.TryGetValue(control, out bool value) || value;
+		public bool CanCheck(Control control) => GetCanCheckText(control);
+
+		public bool GetCanCheckText(Control control) => !canCheck.TryGetValue(control, out bool value) || value;
 
 		public void SetCanCheckText(Control control, bool value) => canCheck[control] = value;
 
