@@ -147,12 +147,19 @@ namespace Nortavex.Controls.TextEditor.Services
             {
                 var c = text[i];
 
-                // char.IsSeparator covers Unicode space, line and paragraph separators, but not
-                // tabs or CR/LF, so a newline does not end the word.
-                var isSeparator = char.IsSeparator(c);
+                // char.IsWhiteSpace covers Unicode space, line and paragraph separators as well as
+                // tabs and CR/LF, so a newline ends the word.
+                var isSeparator = char.IsWhiteSpace(c);
 
                 if (isSeparator)
                 {
+                    // A line break the caret has passed (Return typed after the word) stays part
+                    // of the input, so Accept replaces it together with the word.
+                    if (pos > this.StartTokenPosition + charArray.Count && text.Substring(i).StartsWith("\r\n"))
+                    {
+                        charArray.AddRange("\r\n");
+                    }
+
                     break;
                 }
 
@@ -226,8 +233,11 @@ namespace Nortavex.Controls.TextEditor.Services
 
             this.SuggestionList.Items.Clear();
             this.SuggestionList.Items.AddRange(values);
-            // Throws if values is empty, because index 0 does not exist in an empty list.
-            this.SuggestionList.SelectedIndex = 0;
+            // Index 0 does not exist in an empty list, so selection is skipped then.
+            if (values.Length > 0)
+            {
+                this.SuggestionList.SelectedIndex = 0;
+            }
 
             const int MaxHeight = 150;
             const int MaxWidth = 300;
