@@ -100,7 +100,7 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                 !anchor.Name.EndsWithInvariantCultureIgnoreCase("_end");
 
             // Keys are lower-cased with the invariant culture so lookups ignore case. Two bookmark
-            // names that differ only by case make ToDictionary throw on the duplicate key.
+            // names that differ only by case share one key, and the first of them is kept.
             string toDictionaryKey(Bookmark b) =>
                 b.Name.ToLower(CultureInfo.InvariantCulture);
 
@@ -111,7 +111,8 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
             // to find the bookmark.
             return this.Control.Document.Bookmarks
                 .Where(isEndOrBegin)
-                .ToDictionary(toDictionaryKey, toDictionaryValue);
+                .GroupBy(toDictionaryKey)
+                .ToDictionary(g => g.Key, g => toDictionaryValue(g.First()));
         }
     }
 }
