@@ -108,7 +108,8 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                     {
                         setListIndex = CreateNumberingList(m_listType);
                     }
-                    else if (aboveListIndex > -1 && underListIndex > -1)
+                    else if (aboveListIndex > -1 && underListIndex > -1 &&
+                        GetListType(aboveListIndex) == GetListType(underListIndex))
                     {
                         ApplyNewIndexBelow(underParagraphIndex, aboveListIndex, underListIndex);
                     }
@@ -292,9 +293,9 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                 outlineNumberedListLevel.CharacterProperties.FontName = "Symbol";
             }
 
-            // Returns the abstract list index of the new numbering list, which is what callers
+            // Returns the index of the new numbering list, which is what callers
             // assign to paragraph ListIndex.
-            return this.Control.Document.NumberingLists.Add(numberingList.Index).AbstractNumberingListIndex;
+            return this.Control.Document.NumberingLists.Add(numberingList.Index).Index;
         }
 
         private int GetListIndent()
