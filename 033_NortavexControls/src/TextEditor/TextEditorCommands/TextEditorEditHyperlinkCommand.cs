@@ -159,7 +159,10 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                         Control.Document.BeginUpdate();
                         // Replacing the range text keeps the same hyperlink object, which
                         // FillHyperlink then updates with the new target.
-                        Control.Document.Replace(link.Range, userText);
+                        if (Control.Document.Images.Get(link.Range).Count == 0)
+                        {
+                            Control.Document.Replace(link.Range, userText);
+                        }
                         Control.Document.EndUpdate();
                         Utils.FillHyperlink(link, userHyperlinkType, userLink, userTooltip, userSubject, userOpenInNewWindow);
                     }
