@@ -749,7 +749,7 @@ namespace Nortavex.Controls
                 int index = propertyNameTemplate.IndexOf('_');
                 if (index > 0)
                 {
-                    propName = propertyNameTemplate.Substring(index);
+                    propName = propertyNameTemplate.Substring(index + 1);
                 }
             }
 
