@@ -193,7 +193,10 @@ namespace Nortavex.Controls
                 byte[] imageBytes = Convert.FromBase64String(base64String);
                 using (var stream = new MemoryStream(imageBytes, 0, imageBytes.Length))
                 {
-                    return Image.FromStream(stream, true);
+                    using (var streamImage = Image.FromStream(stream, true))
+                    {
+                        return new Bitmap(streamImage);
+                    }
                 }
             }
 
