@@ -341,11 +341,11 @@ namespace Nortavex.Connectivity.DataImport
         }
 
         /// <summary>
-        /// Long is XORed with the Guid hash then truncated to int, e.g. Id 5 and no Guid gives 5.
+        /// Non-zero Id is truncated to int, otherwise the Guid hash is used, e.g. Id 5 gives 5.
         /// </summary>
         public override int GetHashCode()
         {
-            return (int)(Id ^ (Guid != null ? Guid.GetHashCode() : 0));
+            return (int)(Id != 0 ? Id : (Guid != null ? Guid.GetHashCode() : 0));
         }
     }
 }
