@@ -44,10 +44,10 @@ namespace Nortavex.Connectivity.DataImport
 
                 for (var j = 0; j < m_Reader.FieldCount; j++)
                 {
-                    // GetString requires every column to be a non-null string; other types or
-                    // nulls throw. The same array is reused per row, so values are copied only by
+                    // Values of any column type are read as text and nulls become empty strings.
+                    // The same array is reused per row, so values are copied only by
                     // Write.
-                    fields[j] = m_Reader.GetString(j).Trim(); //remove the trailing space from data
+                    fields[j] = m_Reader.IsDBNull(j) ? string.Empty : System.Convert.ToString(m_Reader.GetValue(j)).Trim(); //remove the trailing space from data
                 }
                 AddItem(fields);
                 WriteItem();
