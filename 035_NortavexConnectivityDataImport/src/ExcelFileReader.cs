@@ -50,6 +50,7 @@ namespace Nortavex.Connectivity.DataImport
             
             m_ReadCount = dataSet.Tables[0].Rows.Count;
             m_Data = dataSet;
+            m_EndOfData = true;
 
             // The connection is closed after filling, so Opened is false when Confirm later
             // renames the file.
