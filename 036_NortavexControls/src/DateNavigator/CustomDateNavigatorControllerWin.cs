@@ -48,9 +48,9 @@ namespace Nortavex.Controls.DateNavigator
             DayIntervalCollection copyOfSelection = base.CreateSelectedDaysCollection();
 
             var d1 = new DateTime(copyOfSelection.Start.Year, copyOfSelection.Start.Month, 1);
-            // Uses the current UI culture's calendar, while the start date is built with the
-            // Gregorian DateTime constructor.
-            int numberOfDaysInMonth = CultureInfo.CurrentUICulture.Calendar.GetDaysInMonth(copyOfSelection.Start.Year, copyOfSelection.Start.Month);
+            // Uses the Gregorian calendar, like the DateTime constructor that builds the
+            // start date.
+            int numberOfDaysInMonth = DateTime.DaysInMonth(copyOfSelection.Start.Year, copyOfSelection.Start.Month);
             var d2 = new TimeInterval(d1, TimeSpan.FromDays(numberOfDaysInMonth)) ;
 
             copyOfSelection.Clear();
