@@ -244,7 +244,7 @@ namespace Nortavex.Controls.Gantt
             }
 
             var filterToolBarHeight = AddFilterToolBarHeight();
-            var gantPositionY = toolBarHeight + filterToolBarHeight;
+            var gantPositionY = filterToolBarHeight;
             // The filter toolbar's height only reduces the chart height when the main toolbar is
             // visible; the Y offset counts both regardless.
             _ganttControlManager.Resize(new Point(gantPositionX, gantPositionY), new Size(size.Width, size.Height - gantHeightCorrection));
