@@ -87,7 +87,7 @@ namespace Nortavex.Controls.Gantt {
                 schedulerTimeScale.BeginUpdate();
                 schedulerTimeScale.Clear();
                 // Each scale shows a coarser header row above the chosen unit, for example Week
-                // shows months over weeks. Year leaves the scale list empty, and unknown values
+                // shows months over weeks. Year shows a single year row, and unknown values
                 // fall back to the Day layout.
                 switch (value) {
                     case TimeScale.Day:
@@ -107,6 +107,7 @@ namespace Nortavex.Controls.Gantt {
                         schedulerTimeScale.Add(new TimeScaleQuarter());
                         break;
                     case TimeScale.Year:
+                        schedulerTimeScale.Add(new TimeScaleYear());
                         break;
                     default:
                         schedulerTimeScale.Add(new TimeScaleWeek());
