@@ -857,13 +857,20 @@ namespace Nortavex.Controls.Gantt
             foreach (var pair in dependencyList.ToList())
             {
                 // Arrows are drawn only when both tasks have a bar in the shown range. Only one
-                // arrow list is kept per dependent item, so Add throws if an item has two drawn
-                // predecessors.
+                // arrow list is kept per dependent item, and it holds the arrows from all of its
+                // drawn predecessors.
                 if (context.PlannedItems.TryGetValue(pair.item, out XRLabel item) && context.PlannedItems.TryGetValue(pair.parent, out XRLabel parent))
                 {
                     List<XRControl> line = new List<XRControl>(GetLinkControls(item, parent));
 
-                    context.Links.Add(pair.item, line);
+                    if (context.Links.TryGetValue(pair.item, out List<XRControl> existing))
+                    {
+                        existing.AddRange(line);
+                    }
+                    else
+                    {
+                        context.Links.Add(pair.item, line);
+                    }
                 }
             }
         }
