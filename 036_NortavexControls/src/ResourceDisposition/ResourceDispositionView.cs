@@ -614,6 +614,8 @@ namespace Nortavex.Controls.ResourceDisposition
             ribbonControl.Items.Add(gotoDateButton);
             viewPageGroup.ItemLinks.Add(gotoDateButton);
 
+            // Buttons of a page that a refresh removed are replaced.
+            timeScaleButtons.Clear();
             foreach (var scale in timeScales)
             {
                 // All scale buttons share GroupIndex 1 so exactly one stays pressed; Day starts
@@ -1498,7 +1500,13 @@ namespace Nortavex.Controls.ResourceDisposition
 
         private void RibbonOnSetMenuProvider(IRibbon obj)
         {
-            // The ribbon control is taken once; after that each refresh rebuilds the page on it.
+            // The ribbon control is taken once. The page is built again only when a refresh has
+            // removed it from the ribbon.
+            if (homeRibbonPage != null && ribbonControl.Pages.Contains(homeRibbonPage))
+            {
+                return;
+            }
+
             ribbonControl = ribbonControl ?? ribbon.GetInnerControl() as RibbonControl;
 
             InitRibbon();
