@@ -178,7 +178,7 @@ namespace Nortavex.PrimeUpdate.Services.HotFix
                     throw new UpdatingException($"Solution major version is not equals with current in the file ({file}): {solutionVersion} != {currentVersion}", UpdatingExceptionLevel.Critical);
                 }
 
-                if (new Version(loadedVersion.Build, loadedVersion.Revision) < new Version(currentLoadedVersion.Build, currentLoadedVersion.Revision))
+                if (new Version(Math.Max(loadedVersion.Build, 0), Math.Max(loadedVersion.Revision, 0)) < new Version(Math.Max(currentLoadedVersion.Build, 0), Math.Max(currentLoadedVersion.Revision, 0)))
                 {
                     throw new UpdatingException($"Solution minor version is less than current in the file ({file}): {solutionVersion} < {currentVersion}", UpdatingExceptionLevel.Critical);
                 }
