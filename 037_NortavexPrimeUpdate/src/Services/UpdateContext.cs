@@ -53,9 +53,9 @@ namespace Nortavex.PrimeUpdate.Services
             var service = serviceLazy.Value;
             return await Task.Run(async () =>
              {
+                 string maintenanceLockGuid = null;
                  try
                  {
-                     string maintenanceLockGuid = null;
                      if (withMaintenanceLock)
                      {
                          maintenanceLockGuid = service.CreateMaintenanceLock(portal);
@@ -81,6 +81,17 @@ namespace Nortavex.PrimeUpdate.Services
                  catch (Exception ex)
                  {
                      trace.Error(ex, "Begin update failed");
+                     if (maintenanceLockGuid != null)
+                     {
+                         try
+                         {
+                             service.DeleteMaintenanceLock(portal, maintenanceLockGuid);
+                         }
+                         catch (Exception deleteEx)
+                         {
+                             trace.Error(deleteEx, "Deleting maintenance lock failed");
+                         }
+                     }
                      throw;
                  }
              });
@@ -190,21 +201,20 @@ namespace Nortavex.PrimeUpdate.Services
             var service = serviceLazy.Value;
 
             var isRestarted = false;
-            var isCompleted = false;
 
-            portal.User.ExecuteAsSuperUser(async () =>
+            var restartTask = Task.Run(() => portal.User.ExecuteAsSuperUser(() =>
             {
-                isRestarted = await RestartServerWithRetry(portal, waitSecondsForServerRestart);
-                isCompleted = true;
-            });
+                isRestarted = RestartServerWithRetry(portal, waitSecondsForServerRestart).GetAwaiter().GetResult();
+            }));
 
-            var ct = new CancellationTokenSource(TimeSpan.FromSeconds(waitSecondsForServerRestart)).Token;
+            var ct = new CancellationTokenSource(TimeSpan.FromSeconds(waitSecondsForServerRestart * MaxRestartAttempts * (MaxRestartAttempts + 1) / 2)).Token;
             while (!ct.IsCancellationRequested &&
-                   !isCompleted)
+                   !restartTask.IsCompleted)
             {
                 await Task.Delay(2000);
             }
 
+            await restartTask;
             return isRestarted;
         }
 
