@@ -59,7 +59,7 @@ namespace Nortavex.Business.eBilling.ZugFerd.V1._0
 
             CrossIndustryDocumentType document = null;
 
-            using (var stream = XmlUtils.GenerateStreamFromUtf8String(xmlDoc))
+            using (var stream = new System.IO.StringReader(xmlDoc))
             {
                 var serializer = new XmlSerializer(typeof(CrossIndustryDocumentType));
 
