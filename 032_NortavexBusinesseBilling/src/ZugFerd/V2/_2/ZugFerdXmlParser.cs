@@ -68,7 +68,7 @@ namespace Nortavex.Business.eBilling.ZugFerd.V2._2
 
             CrossIndustryInvoiceType document = null;
 
-            using (var stream = XmlUtils.GenerateStreamFromUtf8String(xmlDoc))
+            using (var stream = new System.IO.StringReader(xmlDoc))
             {
                 var serializer = new XmlSerializer(typeof(CrossIndustryInvoiceType));
 
