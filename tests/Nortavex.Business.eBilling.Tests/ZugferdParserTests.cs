@@ -206,6 +206,14 @@ namespace Nortavex.Business.eBilling.Tests
         }
 
         [Fact]
+        public void InvoiceTextDeclaredAsUtf16IsRead()
+        {
+            var data = Parse(Zugferd1.Replace("encoding=\"UTF-8\"", "encoding=\"UTF-16\""));
+
+            Assert.Equal("Trennblätter A4", data.Rows.Single().Text);
+        }
+
+        [Fact]
         public void Zugferd1RejectsSellerIdsOfOtherSchemes()
         {
             var xml = Zugferd1.Replace("schemeID=\"0021\"", "schemeID=\"0088\"");
