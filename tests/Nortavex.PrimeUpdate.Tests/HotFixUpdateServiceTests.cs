@@ -127,6 +127,17 @@ namespace Nortavex.PrimeUpdate.Tests
         }
 
         [Fact]
+        public async Task UpdateAcceptsAVersionWithoutRevision()
+        {
+            AddSolution("A", "5.2.0.3");
+            AddFile("1_a.BW2Item", "A", "5.2.1", "item");
+
+            await Service().Update(Data("1_a.BW2Item"));
+
+            Assert.Equal("5.2.1", context.Items["A"]["CurrentVersion"]);
+        }
+
+        [Fact]
         public async Task UpdateReportsAServerThatDoesNotRestart()
         {
             AddSolution("A", "5.2.0.3");
