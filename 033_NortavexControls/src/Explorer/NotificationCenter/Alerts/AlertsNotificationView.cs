@@ -38,9 +38,9 @@ namespace Nortavex.Controls.Explorer.NotificationCenter.Alerts
             this.interactiveContext = interactiveContext;
             this.changeCountAction = changeCountAction;
 
-            // Alerts do not subscribe to single-item refresh and their Dispose is not overridden,
-            // so nothing is unsubscribed.
-            info.OnRefreshItems += async () => { await RefreshItems(); };
+            // Alerts do not subscribe to single-item refresh; the refresh handler is removed in
+            // Dispose.
+            info.OnRefreshItems += RefreshItemsHandler;
 
             await RefreshItems();
 
@@ -83,6 +83,11 @@ namespace Nortavex.Controls.Explorer.NotificationCenter.Alerts
             };
             CardViewHelper.InitCardActions(cardView, interactiveContext, info.ContextButtonImage, nameof(NotificationViewItem.Subject), itemActions);
 
+            await RefreshItems();
+        }
+
+        private async void RefreshItemsHandler()
+        {
             await RefreshItems();
         }
 
@@ -135,6 +140,15 @@ namespace Nortavex.Controls.Explorer.NotificationCenter.Alerts
             {
                 await info.OpenItemAction(interactive, row);
             }
+        }
+
+        protected override void Dispose(bool disposing)
+        {
+            if (disposing)
+            {
+                info.OnRefreshItems -= RefreshItemsHandler;
+            }
+            base.Dispose(disposing);
         }
     }
 }
