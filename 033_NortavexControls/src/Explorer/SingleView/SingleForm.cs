@@ -111,10 +111,13 @@ namespace Nortavex.Controls.Explorer.SingleView
                 singleViewUserSettings = new SingleViewUserSettings();
             }
 
-            // Фиксации последнего размера
-            singleViewUserSettings.Position = this.Location;
-            singleViewUserSettings.FormSize = this.Size;
-            singleViewUserSettings.FormStateName = this.WindowState.ToString();
+            // Фиксации последнего размера; a minimized window keeps the values saved before.
+            if (this.WindowState != FormWindowState.Minimized)
+            {
+                singleViewUserSettings.Position = this.Location;
+                singleViewUserSettings.FormSize = this.Size;
+                singleViewUserSettings.FormStateName = this.WindowState.ToString();
+            }
 
             bool cancel = false;
             interactiveContext.ExecuteAsInteractive(i => { cancel = singleFormInfo.ViewClosingFunc(i); });
