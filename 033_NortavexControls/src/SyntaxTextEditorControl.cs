@@ -301,7 +301,7 @@ namespace Nortavex.Controls
 
                 try
                 {
-                    LoadTextDocument(BusinessProperty.Value as string);
+                    LoadTextDocument(BusinessProperty.Value as string ?? string.Empty);
                     TextEditor.ActiveViewType = RichEditViewType.Draft;
                     TextEditor.Views.DraftView.Padding = new PortablePadding(2, 0, 0, 0);
                     TextEditor.Document.Sections[0].Page.Width = 200000;
