@@ -57,5 +57,13 @@ namespace Nortavex.Controls.Tests
 			Assert.DoesNotContain("name=\"start\"", withoutBookmarks);
 			Assert.Equal("Intro new tail", FormattedTextConverter.ConvertHtmlToPlainText(withoutBookmarks));
 		}
+
+		[Fact]
+		public void Java_script_spanning_several_lines_is_removed()
+		{
+			const string html = "<p>Text</p><script type=\"text/javascript\">\r\nvar a = 1;\r\nalert(a);\r\n</script><p>End</p>";
+
+			Assert.Equal("<p>Text</p><p>End</p>", FormattedTextConverter.DeleteJavaScript(html));
+		}
 	}
 }
