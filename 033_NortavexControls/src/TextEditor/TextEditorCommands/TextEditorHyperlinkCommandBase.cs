@@ -110,9 +110,10 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                 IsTextReadOnly = !Control.Document.Images.Get(Control.Document.Selection).IsEmpty(),
                 Anchors = Control.Document.Bookmarks
                     .Where(anchor => !anchor.Name.EndsWithInvariantCultureIgnoreCase("_begin") && !anchor.Name.EndsWithInvariantCultureIgnoreCase("_end"))
+                    .GroupBy(k => k.Name.ToLower(CultureInfo.InvariantCulture))
                     .ToDictionary(
-                        k => k.Name.ToLower(CultureInfo.InvariantCulture), 
-                        v => v.Name)
+                        k => k.Key, 
+                        v => v.First().Name)
             };
         }
 
