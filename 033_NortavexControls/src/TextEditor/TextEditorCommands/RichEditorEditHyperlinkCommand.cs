@@ -70,8 +70,12 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                 try
                 {
                     // The hyperlink's range text is replaced with the edited text inside an update
-                    // block, before the link's properties are updated.
-                    this.Control.Document.Replace(currentHyperlink.Range, data.Text);
+                    // block, before the link's properties are updated; read-only text (an image in
+                    // the selection) is kept, since replacing it would remove the image.
+                    if (!request.IsTextReadOnly)
+                    {
+                        this.Control.Document.Replace(currentHyperlink.Range, data.Text);
+                    }
                 }
                 finally
                 {
