@@ -1,7 +1,11 @@
 using System.Drawing;
+using System.Reflection;
+using System.Windows.Forms;
 using DevExpress.XtraRichEdit;
 using DevExpress.XtraRichEdit.API.Native;
+using Nortavex.Controls.TextEditor.Services;
 using Nortavex.Controls.TextEditor.TextEditorCommands;
+using OblaTec.BW2Browser.Forms;
 using Xunit;
 
 namespace Nortavex.Controls.Tests
@@ -47,6 +51,39 @@ namespace Nortavex.Controls.Tests
 
 				bullets.Execute();
 				Assert.Equal(-1, editor.Document.Paragraphs[0].ListIndex);
+			}
+		}
+
+		private sealed class IntellisenseEditor : IIntellisenseTextControl
+		{
+			public readonly RichEditControl Editor = new RichEditControl();
+
+			public Form GetForm() => null;
+			public Point GetDisplayPosition() => Point.Empty;
+			public int GetCaretPosition() => Editor.Document.CaretPosition.ToInt();
+			public string GetText(int startPosition, int length) => Editor.Document.GetText(Editor.Document.CreateRange(startPosition, length));
+			public void RaiseIntellisenseEvent(ControlEventArg arg) { }
+			public void ReplaceText(int startPosition, int length, string text) { }
+			public void ReplaceText(int startPosition, int length, IntellisenseSuggestion item) =>
+				Editor.Document.Replace(Editor.Document.CreateRange(startPosition, length), item.DisplayText);
+		}
+
+		[Fact]
+		public void Intellisense_accepted_with_return_replaces_the_word_and_keeps_the_next_line()
+		{
+			var control = new IntellisenseEditor();
+			using (control.Editor)
+			using (var service = new IntellisenseService(control, "#"))
+			{
+				// Return typed after "#ab" (token at 0) accepts the suggestion; the popup's
+				// window cannot be shown here, so the token position is set directly.
+				control.Editor.Text = "#ab\r\n\r\nfoo";
+				control.Editor.Document.CaretPosition = control.Editor.Document.CreatePosition(4);
+				typeof(IntellisenseService).GetField("StartTokenPosition", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(service, 0);
+
+				service.Accept(new IntellisenseSuggestion { Id = 1, DisplayText = "Link" });
+
+				Assert.Equal("Link\r\nfoo", control.Editor.Text);
 			}
 		}
 	}
