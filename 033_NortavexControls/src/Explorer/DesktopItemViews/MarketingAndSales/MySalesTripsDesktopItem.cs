@@ -214,9 +214,8 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.MarketingAndSales
             {
                 var action = e.NewValue as Func<IInteractive, MySalesTripsItemInfo, Task>;
                 var item = this.cardView.View.GetFocusedRow() as MySalesTripsItemInfo;
-                await this.info.BusinessItem.ExecuteAsInteractiveAsync(async i => await action(i, item));
-
                 e.NewValue = null;
+                await this.info.BusinessItem.ExecuteAsInteractiveAsync(async i => await action(i, item));
             };
 
             var index = 0;
