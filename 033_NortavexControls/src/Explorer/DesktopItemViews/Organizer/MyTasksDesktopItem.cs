@@ -139,11 +139,11 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer {
                 var action = e.NewValue as Func<IInteractive, MyActivityItemInfo, Task>;
                 var item = cardView.View.GetFocusedRow() as MyActivityItemInfo;
 
+                e.NewValue = null;
+
                 await info.BusinessItem.ExecuteAsInteractiveAsync(async i => {
                     await action(i, item);
                 });
-
-                e.NewValue = null;
             };
 
             // The counter keeps each combo item's image index in step with the order images are
