@@ -197,14 +197,14 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer
                         Task>;
                 var item =
                     cardView.View.GetFocusedRow() as MyAppointmentsItemInfo;
+                // Resetting NewValue keeps the editor empty, so the same action can be picked
+                // again.
+                e.NewValue = null;
 
                 await info.BusinessItem.ExecuteAsInteractiveAsync(async i =>
                 {
                     await action(i, item);
                 });
-                // Resetting NewValue keeps the editor empty, so the same action can be picked
-                // again.
-                e.NewValue = null;
             };
 
             // The counter keeps each item's image index in step with the order images are added to
