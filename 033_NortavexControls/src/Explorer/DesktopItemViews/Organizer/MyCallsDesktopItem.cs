@@ -172,14 +172,14 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer
 
                 var item = cardView.View.GetFocusedRow() as MyCallsItemInfo;
 
+                // The new value is cleared so the combo never keeps a selection, and choosing the
+                // same action again still raises the event.
+                e.NewValue = null;
+
                 await info.BusinessItem.ExecuteAsInteractiveAsync(async (i) =>
                 {
                     await infoFunc(i, item);
                 });
-
-                // The new value is cleared so the combo never keeps a selection, and choosing the
-                // same action again still raises the event.
-                e.NewValue = null;
             };
 
             // The index connects each combo item to its image; items and images must be added in
