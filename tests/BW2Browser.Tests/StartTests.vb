@@ -81,7 +81,7 @@ Public Class StartTests
         Dim serverOutput As New Text.StringBuilder()
         Dim connect = Environment.GetEnvironmentVariable("PELRIVEX_CONNECT")
         If String.IsNullOrEmpty(connect) Then
-            connect = "Driver={MariaDB Unicode};Socket=" & Path.Combine(Root, "018_OblaTecPelriVex", ".data", "mysqld.sock") & ";Database=pelrivex;User=root"
+            connect = "Driver={MariaDB Unicode};Socket=" & Path.Combine(Root, "src", "OblaTec.PelriVex", ".data", "mysqld.sock") & ";Database=pelrivex;User=root"
         End If
         Dim server = StartMono("OblaTec.PelriVex.exe", "--portal=" & PortalGuid & " ""--connect=" & connect & """", serverOutput)
         Try

@@ -47,13 +47,13 @@ namespace Nortavex.PrimeUpdate.Tests
 
         /// <summary>
         /// The portal server of 018 (out/OblaTec.PelriVex.exe, on the database that
-        /// 018_OblaTecPelriVex/run-server.sh starts) hands out the download/Portals.xml of its folder.
+        /// src/OblaTec.PelriVex/run-server.sh starts) hands out the download/Portals.xml of its folder.
         /// </summary>
         [Fact]
         public async Task ThePortalServerHandsOutThePortalOfItsFolder()
         {
             var root = new DirectoryInfo(Path.GetDirectoryName(typeof(PortalConfigurationProviderTests).Assembly.Location));
-            while (!Directory.Exists(Path.Combine(root.FullName, "018_OblaTecPelriVex")))
+            while (!Directory.Exists(Path.Combine(root.FullName, "src", "OblaTec.PelriVex")))
             {
                 root = root.Parent;
             }
@@ -61,7 +61,7 @@ namespace Nortavex.PrimeUpdate.Tests
             var connect = Environment.GetEnvironmentVariable("PELRIVEX_CONNECT");
             if (string.IsNullOrEmpty(connect))
             {
-                connect = "Driver={MariaDB Unicode};Socket=" + Path.Combine(root.FullName, "018_OblaTecPelriVex", ".data", "mysqld.sock") + ";Database=pelrivex;User=root";
+                connect = "Driver={MariaDB Unicode};Socket=" + Path.Combine(root.FullName, "src", "OblaTec.PelriVex", ".data", "mysqld.sock") + ";Database=pelrivex;User=root";
             }
 
             var probe = new TcpListener(IPAddress.Loopback, 0);

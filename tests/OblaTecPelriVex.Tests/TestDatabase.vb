@@ -2,7 +2,7 @@ Imports System.Data.Odbc
 Imports OblaTec.PelriVex.Transactions
 
 ''' <summary>
-''' The database the tests run against: the one 018_OblaTecPelriVex/run-server.sh starts (with
+''' The database the tests run against: the one src/OblaTec.PelriVex/run-server.sh starts (with
 ''' PELRIVEX_DB_ONLY=1), named by PELRIVEX_CONNECT or else found at its default socket.
 ''' </summary>
 Friend Module TestDatabase
@@ -14,10 +14,10 @@ Friend Module TestDatabase
             Dim cs As String = Environment.GetEnvironmentVariable("PELRIVEX_CONNECT")
             If Not String.IsNullOrEmpty(cs) Then Return cs
             Dim dir As New DirectoryInfo(Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location))
-            Do Until dir Is Nothing OrElse Directory.Exists(Path.Combine(dir.FullName, "018_OblaTecPelriVex"))
+            Do Until dir Is Nothing OrElse Directory.Exists(Path.Combine(dir.FullName, "src", "OblaTec.PelriVex"))
                 dir = dir.Parent
             Loop
-            Dim sock As String = Path.Combine(dir.FullName, "018_OblaTecPelriVex", ".data", "mysqld.sock")
+            Dim sock As String = Path.Combine(dir.FullName, "src", "OblaTec.PelriVex", ".data", "mysqld.sock")
             Return "Driver={MariaDB Unicode};Socket=" & sock & ";Database=pelrivex;User=root"
         End Get
     End Property
