@@ -14,10 +14,6 @@ Namespace BusinessObjects
     Partial Public Class BusinessItem
         Implements IDisposable, OblaTec.BW2Browser.Forms.IntelliSensePropertyProvider, IProgressBarProvider, IControlDataProvider
 
-#Region "Part16"
-
-#End Region
-
         ''' <summary>
         ''' not intended for usage in busines logic. Only to solve special technical cases
         ''' </summary>
