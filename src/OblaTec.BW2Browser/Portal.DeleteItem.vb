@@ -342,7 +342,7 @@ Partial Public Class Portal
                             dbs.AddSQL("DELAYED DELETE FROM tbw2CacheUpdates WHERE CacheUpdate_Item_ID = " + CStr(lParentID))
                         Else
 
-                            'THEA-167 unique guid for deleted items
+                            'unique guid for deleted items
                             dbs.AddSelect("___ItemGuid", "SELECT Item_Guid FROM tbw2Items WHERE Item_ID=" + CStr(lParentID))
                             dbs.AddSQL("DELETE FROM tbw2Items WHERE Item_ID = " + CStr(lParentID))
                             dbs.AddSQL("INSERT INTO tbw2Mutations (Mutation_Item_ID, Mutation_Item_BOID, Mutation_Session_ID, Mutation_CacheRelated, Mutation_Type, Mutation_Item_Guid, Mutation_User_ID ) VALUES (" + CStr(lParentID) + "," + CStr(oBOI.ID) + "," + CStr(SessionID) + ",1,2,'[{ResultSet.___ItemGuid.Item_Guid}]'," + CStr(User.ID) + ")")

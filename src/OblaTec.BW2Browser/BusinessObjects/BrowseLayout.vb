@@ -671,7 +671,6 @@ Namespace BusinessObjects
             If (e.Name = "Click") Then
                 Select Case sender.Name
                     Case "ButtonOK"
-                        ' BW-110
                         If Not Me.m_Client Is Nothing Then
                             ' Copies the table's check marks back to the list items before the
                             ' dialog closes. It has no effect in list mode or in single-select.

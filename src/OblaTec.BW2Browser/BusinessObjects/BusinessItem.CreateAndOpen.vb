@@ -105,7 +105,7 @@ Namespace BusinessObjects
         If CopyTable IsNot Nothing AndAlso Not DoCopy Then
           BR.m_GUID = CopyTable.GetValue(0, "Item_Guid")
         Else
-          ' Faut initialiser un nouveau GUID. Vu sur mantis 2502 :
+          ' Faut initialiser un nouveau GUID :
           ' lors de la création d'un élément à partir d'un autre, s'il y a des éléments automatiques, 
           ' ce qui est généré renvoie à l'original, même si on change l'ID dans le GUID
           If NewItemGuid <> "" Then
@@ -484,7 +484,7 @@ Namespace BusinessObjects
         Next
 
         ' Table par table, récupère les valeurs dans un datacontainer générique
-        ' Vu mantis 1808: Open item réinitialisait les champs de type numero automatique comme BI_Numero_BICF_Auto
+        ' Open item réinitialisait les champs de type numero automatique comme BI_Numero_BICF_Auto
         ' Cette valeur est maintenant recopiée systématiquement (y compris lorsque on ouvre l'item avec les valeurs de celui à partir duquel il est créé)
         ReDim BR.m_Values(valueLength - 1)
         Dim idx As Integer = 0

@@ -297,7 +297,7 @@ Namespace BusinessObjects
             ' The target object must exist, and the user needs ViewCreate on its security group.
             ' The group value "@!ADMIN" is not checked here.
             If Not String.IsNullOrEmpty(boi.SecurityGroupGUID) Then
-                ' (#10632) What is the best ItemPermission in this context? Everything is possible with CR / DL esp. on the same level.
+                ' What is the best ItemPermission in this context? Everything is possible with CR / DL esp. on the same level.
                 ' For the condition, GetActionsToAdd() seems to suggest that 'ItemPermission.ViewCreate' seems to be the best choice.
                 If boi.SecurityGroupGUID <> "@!ADMIN" AndAlso Not p.User.HasPermission(boi.SecurityGroupGUID, ItemPermission.ViewCreate, boi, 0, anItem) Then Return Array.Empty(Of MenuItem)()
             End If

@@ -1211,7 +1211,7 @@ Friend Class TableStructure
         Public Function GetValue(ByVal index As Integer, ByVal name As String) As Object Implements TimeZoneConversion.TableAccessor.GetValue
             ' An unknown name throws KeyNotFoundException. Callers can check Exists first.
             Dim colIndex As Integer = Me.m_ColumnIndexes(name)
-            'object and null reference issue # 3632
+            'object and null reference
             If m_OriginalDates.ContainsKey((CLng(colIndex) << 32) + index) Then
                 Return m_OriginalDates((CLng(colIndex) << 32) + index)
             Else
