@@ -756,8 +756,7 @@ Partial Public Class BW2Form
         Try
             ' If the base call throws, the function returns False, the Boolean default, and the
             ' message counts as not handled.
-            Dim lRet As Boolean = MyBase.PreProcessMessage(msg)
-            Return lRet
+            Return MyBase.PreProcessMessage(msg)
         Catch ex As Exception
         End Try
     End Function
@@ -781,8 +780,7 @@ Partial Public Class BW2Form
                 End Select
             End If
             ' An exception here returns False, so the key counts as not processed.
-            Dim lRet As Boolean = MyBase.ProcessCmdKey(msg, keyData)
-            Return lRet
+            Return MyBase.ProcessCmdKey(msg, keyData)
         Catch ex As Exception
         End Try
     End Function

@@ -101,8 +101,7 @@ Public Class MultiValueHashtable
     ''' </summary>
     Public ReadOnly Property ItemArrayList(ByVal key As Object) As ArrayList
         Get
-            Dim l As ArrayList = CType(MyBase.Item(key), ArrayList)
-            Return l
+            Return CType(MyBase.Item(key), ArrayList)
         End Get
     End Property
 
