@@ -300,21 +300,21 @@ Partial Public Class Portal
                                                 Dim _lFields As System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object)) = _
                                                  New System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object))()
                                                 _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("Image", CType(colObj, Byte())))
-                                                _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", CStr("[{ResultSet.Items.Item_ID}]")))
+                                                _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", "[{ResultSet.Items.Item_ID}]"))
                                                 dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_Image_Picture", _lFields)
                                             Case "Stream_Stream0"
                                                 Dim colObj As Object = tnew.GetValue(i, tnew.Columns.Column(col).Name)
                                                 Dim _lFields As System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object)) = _
                                                  New System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object))()
                                                 _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("Image", CType(colObj, Byte())))
-                                                _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", CStr("[{ResultSet.Items.Item_ID}]")))
+                                                _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", "[{ResultSet.Items.Item_ID}]"))
                                                 dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_Stream_Stream0", _lFields)
                                             Case "Stream_Stream1", "Stream_Stream2", "Stream_Stream3", "Stream_Stream4", "Stream_Stream5"
                                                 Dim colObj As Object = tnew.GetValue(i, tnew.Columns.Column(col).Name)
                                                 Dim _lFields As System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object)) = _
                                                  New System.Collections.Generic.List(Of System.Collections.Generic.KeyValuePair(Of String, Object))()
                                                 _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("Image", CType(colObj, Byte())))
-                                                _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", CStr("[{ResultSet.Items.Item_ID}]")))
+                                                _lFields.Add(New System.Collections.Generic.KeyValuePair(Of String, Object)("ID", "[{ResultSet.Items.Item_ID}]"))
                                                 dbs.AddProcedureCall("ImageUpdate", "CYRIVO_Images_" & tnew.Columns.Column(col).Name, _lFields)
                                             Case Else
                                                 If Application.Interactive Then

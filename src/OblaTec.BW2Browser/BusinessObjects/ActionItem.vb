@@ -295,7 +295,7 @@ Namespace BusinessObjects
                                 m_tbSecurity.SetValue(m_tbSecurity.CurrentRowIndex, "Role_Guid", tmp.Properties("Role").Value)
                                 m_tbSecurity.SetValue(m_tbSecurity.CurrentRowIndex, "Access", tmp.Properties("Access").Value)
                                 m_tbSecurity.SetValue(m_tbSecurity.CurrentRowIndex, "SQLStatement", tmp.Properties("SQLStatement").Value)
-                                CType(CType(sender, Object), Controls.TreeGrid).RefreshData()
+                                CType(sender, Controls.TreeGrid).RefreshData()
                             End If
                         Finally
                             e.Handled = True

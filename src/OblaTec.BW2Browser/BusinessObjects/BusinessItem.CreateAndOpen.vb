@@ -178,13 +178,13 @@ Namespace BusinessObjects
           ' OUTPUT deleted.Number_Next returns the value before the increment. With Number_Next at
           ' 42, the item receives 42 and the row is left at 43. Reading and incrementing happen in
           ' one UPDATE statement.
-          Dim strInner As String = CType("" & vbNewLine _
+          Dim strInner As String = "" & vbNewLine _
                                           & "DECLARE @numbers TABLE(Number INT)" & vbNewLine _
                                           & "UPDATE tbw2Numbers" & vbNewLine _
                                           & "SET Number_Next = Number_Next + 1" & vbNewLine _
                                           & "OUTPUT deleted.Number_Next INTO @numbers(Number)" & vbNewLine _
                                           & "WHERE Number_BOID = " & boiNumbers.ID & " AND Number_Filter = '" & Replace(strFilter, "'", "''") & "'" & vbNewLine _
-                                          & "SELECT Number FROM @numbers", String)
+                                          & "SELECT Number FROM @numbers"
           dbs.AddSelect("AutoNumber_" & CType(de.Key, String), strInner)
         Next
         Dim rs As ResultSet = dbs.Execute

@@ -437,7 +437,7 @@ Namespace BusinessObjects
                 ' Save Cached properties IF it exists in the Caches!
                 Dim lCachedPropertyArray() As String
                 Dim lCachedPropertyDic As New Hashtable
-                lCachedPropertyArray = BusinessObject.CachedProperties.Split(CType(";", String).ToCharArray)
+                lCachedPropertyArray = BusinessObject.CachedProperties.Split(";".ToCharArray)
                 For f = 0 To lCachedPropertyArray.GetUpperBound(0)
                     lCachedPropertyDic.Add(lCachedPropertyArray(f).ToLower(CultureInfo.InvariantCulture), f)
                 Next

@@ -27,7 +27,7 @@ Partial Public Class BusinessObjectBase
 
         ' All selected files share one script and transaction; nothing is written until Execute
         ' after the last file.
-        Dim dbs As New Database.DBScript(CType(Me, BusinessItem), True)
+        Dim dbs As New Database.DBScript(Me, True)
         dbs.AddBeginTransaction()
         dbs.AddCommitAllTransactionsOnExecute()
 
@@ -81,7 +81,7 @@ Partial Public Class BusinessObjectBase
         strFiles = Tools.FileDialog.OpenFiles(Application.StartupPath + "\Exports\Items\", "Item Table|*.bw2itemstable")
         If UBound(strFiles) = -1 Then Return
 
-        Dim dbs As New Database.DBScript(CType(Me, BusinessItem), True)
+        Dim dbs As New Database.DBScript(Me, True)
         dbs.AddBeginTransaction()
         dbs.AddCommitAllTransactionsOnExecute()
 

@@ -89,8 +89,8 @@ Partial Public Class BusinessObjectBase : Inherits OverridableBusinessItem
             Properties("ExportDataStyle").ListStrict = True
             ' Also setting OriginalValue means the default 0 is not seen as an edit.
             If Properties("ExportDataStyle").Value Is Nothing Then
-                Properties("ExportDataStyle").OverrideReadOnly(CInt(0))
-                Properties("ExportDataStyle").OriginalValue = CInt(0)
+                Properties("ExportDataStyle").OverrideReadOnly(0)
+                Properties("ExportDataStyle").OriginalValue = 0
             End If
         Catch exc As Exception
         End Try

@@ -18,7 +18,7 @@ Namespace Infos
         Protected m_GUIDs As New Hashtable
 
         Friend streaminfoversion As Long = 2 '0:no cryptographie;1:crypt;2:cache.fastencrypt
-        Const streaminfoversionbase As Long = CLng(1152921504606846976) '2^60 is version, below is CVR
+        Const streaminfoversionbase As Long = 1152921504606846976 '2^60 is version, below is CVR
         Friend cryptokey As String = "BW2StreamInfoCache"
 
         Friend m_changed As Boolean = False
