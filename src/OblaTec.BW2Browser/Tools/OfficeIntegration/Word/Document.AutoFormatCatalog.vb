@@ -40,20 +40,19 @@ Namespace Tools.OfficeIntegration.Word
 
                 Dim tableBorder As Object
                 tableBorder = WTB.Borders
-                ' Word border indexes: -1 top, -2 left, -3 bottom, -4 right, -5 inside horizontal,
-                ' -6 inside vertical, -7/-8 diagonals. Only the bottom edge keeps a line.
-                tableBorder.Item(-2).LineStyle = 0
-                tableBorder.Item(-4).LineStyle = 0
-                tableBorder.Item(-1).LineStyle = 0
-                With tableBorder.Item(-3)
-                    .LineStyle = 1
-                    .LineWidth = 4
-                    .Color = -16777216 'wdColorAutomatic
+                ' Only the bottom edge keeps a line.
+                tableBorder.Item(WdBorderType.wdBorderLeft).LineStyle = WdLineStyle.wdLineStyleNone
+                tableBorder.Item(WdBorderType.wdBorderRight).LineStyle = WdLineStyle.wdLineStyleNone
+                tableBorder.Item(WdBorderType.wdBorderTop).LineStyle = WdLineStyle.wdLineStyleNone
+                With tableBorder.Item(WdBorderType.wdBorderBottom)
+                    .LineStyle = WdLineStyle.wdLineStyleSingle
+                    .LineWidth = WdLineWidth.wdLineWidth050pt
+                    .Color = WdColor.wdColorAutomatic
                 End With
-                tableBorder.Item(-5).LineStyle = 0
-                tableBorder.Item(-6).LineStyle = 0
-                tableBorder.Item(-7).LineStyle = 0
-                tableBorder.Item(-8).LineStyle = 0
+                tableBorder.Item(WdBorderType.wdBorderHorizontal).LineStyle = WdLineStyle.wdLineStyleNone
+                tableBorder.Item(WdBorderType.wdBorderVertical).LineStyle = WdLineStyle.wdLineStyleNone
+                tableBorder.Item(WdBorderType.wdBorderDiagonalDown).LineStyle = WdLineStyle.wdLineStyleNone
+                tableBorder.Item(WdBorderType.wdBorderDiagonalUp).LineStyle = WdLineStyle.wdLineStyleNone
                 tableBorder.Shadow = False
 
                 Dim RowsCount As Integer
@@ -95,9 +94,9 @@ Namespace Tools.OfficeIntegration.Word
                         ' the rest centred, e.g. with 4 per group columns 1-2 and 5-6 are left,
                         ' 3-4 and 7-8 centred.
                         If CurrentRow < CurrentRowMarker + 3 Then
-                            objSel.ParagraphFormat.Alignment = 0
+                            objSel.ParagraphFormat.Alignment = WdParagraphAlignment.wdAlignParagraphLeft
                         Else
-                            objSel.ParagraphFormat.Alignment = 1
+                            objSel.ParagraphFormat.Alignment = WdParagraphAlignment.wdAlignParagraphCenter
                         End If
 
                         'Cols
@@ -119,7 +118,7 @@ Namespace Tools.OfficeIntegration.Word
                         'Takes the next row and sets vertical alignment to center
                         Dim rg As Object = row.Range
                         ' This also sets the header's font, which is overridden after the loop.
-                        rg.Cells.VerticalAlignment = 1 'wdAlignVerticalCenter
+                        rg.Cells.VerticalAlignment = WdCellVerticalAlignment.wdCellAlignVerticalCenter
 
                         With rg.Font
                             'Sets the font of the next row
@@ -131,10 +130,10 @@ Namespace Tools.OfficeIntegration.Word
                         ' Rows 3, 5, 7… are grey; rows 1 and 2 and every even row stay white.
                         If CurrentRow Mod 2 = 1 AndAlso CurrentRow > 2 Then
                             'every odd row after the second row
-                            rg.Shading.BackgroundPatternColor = 13421772 'LIGHTGREY
+                            rg.Shading.BackgroundPatternColor = WdColor.wdColorGray20
                         Else
                             'all other rows
-                            rg.Shading.BackgroundPatternColor = 16777215 'WHITE
+                            rg.Shading.BackgroundPatternColor = WdColor.wdColorWhite
                         End If
 
                         CurrentRow = CurrentRow + 1
@@ -156,21 +155,21 @@ Namespace Tools.OfficeIntegration.Word
                     .ParagraphFormat.SpaceBefore = 2
 
                     With .Cells
-                        .VerticalAlignment = 0 'wdAlignVerticalTop
+                        .VerticalAlignment = WdCellVerticalAlignment.wdCellAlignVerticalTop
                         'Format borders
                         With .Borders
-                            ' The inside horizontal border (-5) is not reset here.
-                            .Item(-2).LineStyle = 0 'wdLineStyleNone
-                            .Item(-4).LineStyle = 0
-                            .Item(-1).LineStyle = 0
-                            With .Item(-3)
-                                .LineStyle = 1 'wdLineStyleSingle
-                                .LineWidth = 4 'wdLineWidth050pt
-                                .Color = -16777216 'wdColorAutomatic
+                            ' The inside horizontal border is not reset here.
+                            .Item(WdBorderType.wdBorderLeft).LineStyle = WdLineStyle.wdLineStyleNone
+                            .Item(WdBorderType.wdBorderRight).LineStyle = WdLineStyle.wdLineStyleNone
+                            .Item(WdBorderType.wdBorderTop).LineStyle = WdLineStyle.wdLineStyleNone
+                            With .Item(WdBorderType.wdBorderBottom)
+                                .LineStyle = WdLineStyle.wdLineStyleSingle
+                                .LineWidth = WdLineWidth.wdLineWidth050pt
+                                .Color = WdColor.wdColorAutomatic
                             End With
-                            .Item(-6).LineStyle = 0
-                            .Item(-7).LineStyle = 0
-                            .Item(-8).LineStyle = 0
+                            .Item(WdBorderType.wdBorderVertical).LineStyle = WdLineStyle.wdLineStyleNone
+                            .Item(WdBorderType.wdBorderDiagonalDown).LineStyle = WdLineStyle.wdLineStyleNone
+                            .Item(WdBorderType.wdBorderDiagonalUp).LineStyle = WdLineStyle.wdLineStyleNone
                             .Shadow = False
                         End With
                     End With

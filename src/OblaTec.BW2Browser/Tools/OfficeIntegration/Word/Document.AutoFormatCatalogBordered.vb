@@ -22,33 +22,32 @@ Partial Public Class Document
                 With .Item(WdBorderType.wdBorderLeft)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
-                    ' &HFF000000 is Word's automatic colour.
-                    .Color = &HFF000000
+                    .Color = WdColor.wdColorAutomatic
                 End With
                 With .Item(WdBorderType.wdBorderRight)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
-                    .Color = &HFF000000
+                    .Color = WdColor.wdColorAutomatic
                 End With
                 With .Item(WdBorderType.wdBorderTop)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
-                    .Color = &HFF000000
+                    .Color = WdColor.wdColorAutomatic
                 End With
                 With .Item(WdBorderType.wdBorderBottom)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
-                    .Color = &HFF000000
+                    .Color = WdColor.wdColorAutomatic
                 End With
                 With .Item(WdBorderType.wdBorderHorizontal)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
-                    .Color = &HFF000000
+                    .Color = WdColor.wdColorAutomatic
                 End With
                 With .Item(WdBorderType.wdBorderVertical)
                     .LineStyle = WdLineStyle.wdLineStyleSingle
                     .LineWidth = WdLineWidth.wdLineWidth050pt
-                    .Color = &HFF000000
+                    .Color = WdColor.wdColorAutomatic
                 End With
                 .Item(WdBorderType.wdBorderDiagonalDown).LineStyle = WdLineStyle.wdLineStyleNone
                 .Item(WdBorderType.wdBorderDiagonalUp).LineStyle = WdLineStyle.wdLineStyleNone
@@ -128,7 +127,7 @@ Partial Public Class Document
                     With .Borders.Item(WdBorderType.wdBorderBottom)
                         .LineStyle = WdLineStyle.wdLineStyleSingle
                         .LineWidth = WdLineWidth.wdLineWidth150pt
-                        .Color = &HFF000000
+                        .Color = WdColor.wdColorAutomatic
                     End With
                 End With
             End With

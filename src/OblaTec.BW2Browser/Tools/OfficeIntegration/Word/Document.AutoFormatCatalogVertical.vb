@@ -19,29 +19,28 @@ Namespace Tools.OfficeIntegration.Word
                 End With
 
                 With WTB.Borders
-                    ' Late binding gives no enums, so WdBorderType values are used: -2 left, -4
-                    ' right, -1 top are removed.
-                    .Item(-2).LineStyle = 0
-                    .Item(-4).LineStyle = 0
-                    .Item(-1).LineStyle = 0
+                    ' The left, right and top borders are removed.
+                    .Item(WdBorderType.wdBorderLeft).LineStyle = WdLineStyle.wdLineStyleNone
+                    .Item(WdBorderType.wdBorderRight).LineStyle = WdLineStyle.wdLineStyleNone
+                    .Item(WdBorderType.wdBorderTop).LineStyle = WdLineStyle.wdLineStyleNone
 
-                    ' -3 is the bottom border and -5 the lines between rows; width 4 is a
-                    ' half-point line and the colour is automatic.
-                    With .Item(-3)
-                        .linestyle = 1
-                        .linewidth = 4
-                        .color = -16777216
+                    ' The bottom border and the lines between rows get a half-point line in the
+                    ' automatic colour.
+                    With .Item(WdBorderType.wdBorderBottom)
+                        .linestyle = WdLineStyle.wdLineStyleSingle
+                        .linewidth = WdLineWidth.wdLineWidth050pt
+                        .color = WdColor.wdColorAutomatic
                     End With
 
-                    With .Item(-5)
-                        .LineStyle = 1
-                        .LineWidth = 4
-                        .Color = -16777216
+                    With .Item(WdBorderType.wdBorderHorizontal)
+                        .LineStyle = WdLineStyle.wdLineStyleSingle
+                        .LineWidth = WdLineWidth.wdLineWidth050pt
+                        .Color = WdColor.wdColorAutomatic
                     End With
 
-                    .Item(-6).LineStyle = 0
-                    .Item(-7).LineStyle = 0
-                    .Item(-8).LineStyle = 0
+                    .Item(WdBorderType.wdBorderVertical).LineStyle = WdLineStyle.wdLineStyleNone
+                    .Item(WdBorderType.wdBorderDiagonalDown).LineStyle = WdLineStyle.wdLineStyleNone
+                    .Item(WdBorderType.wdBorderDiagonalUp).LineStyle = WdLineStyle.wdLineStyleNone
                     .Shadow = False
                 End With
 
@@ -50,25 +49,25 @@ Namespace Tools.OfficeIntegration.Word
                     ' the Selection.
                     WTB.Columns.Item(C).Select()
                     With m_WordDoc.application.Selection
-                        .ParagraphFormat.Alignment = 0
+                        .ParagraphFormat.Alignment = WdParagraphAlignment.wdAlignParagraphLeft
                         ' Even columns get grey, odd ones white.
                         If C Mod 2 = 0 AndAlso C > 1 Then
-                            .Shading.BackgroundPatternColor = &HCCCCCC
+                            .Shading.BackgroundPatternColor = WdColor.wdColorGray20
                         Else
-                            .Shading.BackgroundPatternColor = &HFFFFFF ' Couleur de fond de la table
+                            .Shading.BackgroundPatternColor = WdColor.wdColorWhite ' Couleur de fond de la table
                         End If
                     End With
                 Next
 
                 ' Configuration de la première ligne (entête)
                 With WTB.Rows.Item(1).Range
-                    .Cells.VerticalAlignment = 0
+                    .Cells.VerticalAlignment = WdCellVerticalAlignment.wdCellAlignVerticalTop
                     With .Font
                         .Name = "Arial"
                         .Size = 8
                         ' Word takes -1 as True.
                         .Bold = -1
-                        .Color = &HFFFFFF
+                        .Color = WdColor.wdColorWhite
                     End With
                     .ParagraphFormat.SpaceBefore = 2
                     .Shading.BackgroundPatternColor = &HC0C0C ' Couleur de fond de l'entête
@@ -77,7 +76,7 @@ Namespace Tools.OfficeIntegration.Word
                 ' Configuration des autres lignes
                 For R As Integer = 2 To WTB.Rows.Count
                     With WTB.Rows.Item(R).Range
-                        .Cells.VerticalAlignment = 1
+                        .Cells.VerticalAlignment = WdCellVerticalAlignment.wdCellAlignVerticalCenter
                         With .Font
                             .Name = "Arial"
                             .Size = 8

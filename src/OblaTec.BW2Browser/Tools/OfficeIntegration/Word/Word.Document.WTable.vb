@@ -323,8 +323,7 @@ Namespace Tools.OfficeIntegration.Word
                 For i As Integer = 1 To WTB.Columns.Count
                     WTB.Columns.Item(i).Select()
                     With m_WordDoc.application.Selection
-                        ' 0 is Word's left paragraph alignment.
-                        .ParagraphFormat.Alignment = 0
+                        .ParagraphFormat.Alignment = WdParagraphAlignment.wdAlignParagraphLeft
                         With .Font
                             .Name = "Arial"
                             .Size = 8
