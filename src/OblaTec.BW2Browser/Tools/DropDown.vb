@@ -652,12 +652,11 @@ __Exit:
       End Sub
 
       Protected Overrides Sub WndProc(ByRef m As Message)
-         ' WM_MOUSEACTIVATE: answer MA_NOACTIVATE
-         If m.Msg = &H21 Then
+         If m.Msg = NativeMethods.WM_MOUSEACTIVATE Then
             ' Returning MA_NOACTIVATE and skipping the base handler keeps clicks from activating
             ' the pop-up. The main form stays active, so its KeyDown keeps driving navigation
             ' through m_MainForm_KeyDown.
-            m.Result = CType(3, IntPtr)
+            m.Result = CType(NativeMethods.MA_NOACTIVATE, IntPtr)
             Exit Sub
          End If
          MyBase.WndProc(m)
