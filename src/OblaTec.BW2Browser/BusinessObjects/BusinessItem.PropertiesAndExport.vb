@@ -2,7 +2,6 @@ Imports OblaTec.BW2Global
 Imports OblaTec.BW2Global.Security
 Imports OblaTec.BW2Browser.Infos
 Imports OblaTec.BW2Browser.Tools
-Imports Orm = OblaTec.BW2Browser.Forms
 Imports Doc = OblaTec.BW2Browser.Tools.OfficeIntegration.Word
 
 Namespace BusinessObjects
@@ -136,7 +135,7 @@ Namespace BusinessObjects
 			m_Properties(name).ManagedValue = value
 		End Sub
 
-		Public ReadOnly Property Host() As Orm.FormHost Implements IControlDataProvider.Host
+		Public ReadOnly Property Host() As Forms.FormHost Implements IControlDataProvider.Host
 			<System.Diagnostics.DebuggerStepThrough()> Get
 				Return m_Host
 			End Get
