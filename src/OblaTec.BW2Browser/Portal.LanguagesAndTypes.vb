@@ -597,8 +597,8 @@ Partial Public Class Portal
                 field_propsix(mainprop) = New ArrayList
             End If
 
-            CType(field_props(mainprop), ArrayList).Add(CType(prop, Object))
-            CType(field_propsix(mainprop), ArrayList).Add(CType(i, Object))
+            CType(field_props(mainprop), ArrayList).Add(prop)
+            CType(field_propsix(mainprop), ArrayList).Add(i)
             field_ix.Add(i)
             field_prop.Add(prop)
             fc = Math.Max(i + 1, fc)

@@ -709,7 +709,7 @@ Namespace Infos.Tooltip
 
         ' Column styles are index-aligned with dt.Properties.Items. One fixed Width turns off
         ' AutoSizeColumns for the whole table.
-        For columnIdx As Integer = 0 To CInt(dt.Properties.Items.Length) - 1
+        For columnIdx As Integer = 0 To dt.Properties.Items.Length - 1
           relationsParams.Styles.Add(New TooltipComponent.Panels.Table.ColumnStyle())
 
           If dt.Properties.Items.ElementAt(columnIdx).Align <> "" Then
