@@ -81,7 +81,7 @@ Namespace BusinessObjects
             End If
         End Sub
 
-        Friend Sub SetFirstFilterFocus1()
+        Friend Sub SetFirstFilterFocus()
             If Me.Host IsNot Nothing Then
                 Dim tg As TreeGrid = BrowseItem.FindTreeGrid(Me.Host)
                 If tg IsNot Nothing Then
