@@ -500,7 +500,7 @@ Namespace BusinessObjects
                         ' This is registered only when each property uses its own field.
                         Dim FieldVal2 As String = TableField(TableField.GetUpperBound(0)) & "_" & p.m_Info.m_Name
                         If Field = "" Then
-                            m_Properties.m_HT2.Add(FieldVal2.ToLower(System.Globalization.CultureInfo.InvariantCulture), p)
+                            m_Properties.m_PropertiesByAlias.Add(FieldVal2.ToLower(System.Globalization.CultureInfo.InvariantCulture), p)
                         End If
                         Dim sp As BusinessStreamProperties
                         ' Properties are grouped by lower-cased field, and a group is created on

@@ -1,30 +1,31 @@
 Namespace BusinessObjects
 	''' <summary>
-	''' Holds one record's properties. m_HT1 maps lowercased names to properties; m_HT2 adds an
-	''' alias for each stream property (see the stream Add); m_HT3 is only read and cleared here.
+	''' Holds one record's properties. m_PropertiesByName maps lowercased names to properties;
+	''' m_PropertiesByAlias adds an alias for each stream property (see the stream Add); m_HT3 is
+	''' only read and cleared here.
 	''' </summary>
 	Public Class BusinessProperties
 		Implements IEnumerable, IDisposable
-		Friend m_HT1 As New Hashtable
-		Friend m_HT2 As New Hashtable
+		Friend m_PropertiesByName As New Hashtable
+		Friend m_PropertiesByAlias As New Hashtable
 		Friend m_HT3 As New Hashtable
 		Friend m_ChangingDepth As Integer = 0
 		Private m_SynchronizedProperties As New Hashtable
 		Private m_SuppressPropertyChanged As Boolean = False
 		''' <summary>
-		''' Yields DictionaryEntry items from m_HT1 in hash order, not BusinessProperty objects, and
-		''' never the m_HT2 aliases.
+		''' Yields DictionaryEntry items from m_PropertiesByName in hash order, not BusinessProperty
+		''' objects, and never the m_PropertiesByAlias aliases.
 		''' </summary>
 		Public Overloads Function GetEnumerator() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-			Return CType(m_HT1.GetEnumerator, System.Collections.IEnumerator)
+			Return CType(m_PropertiesByName.GetEnumerator, System.Collections.IEnumerator)
 		End Function
 		''' <summary>
 		''' Lists each property once, even if it also has an alias, in BusinessProperty's own sort
 		''' order. An empty set gives a zero-length array because the upper bound is -1.
 		''' </summary>
 		Public Function GetProperties() As BusinessProperty()
-			Dim BusinessProperties(m_HT1.Count - 1) As BusinessProperty
-			m_HT1.Values.CopyTo(BusinessProperties, 0)
+			Dim BusinessProperties(m_PropertiesByName.Count - 1) As BusinessProperty
+			m_PropertiesByName.Values.CopyTo(BusinessProperties, 0)
 			System.Array.Sort(BusinessProperties)
 			Return BusinessProperties
 		End Function
@@ -60,14 +61,14 @@ Namespace BusinessObjects
 			Me.m_SynchronizedProperties = Nothing
 
 			Dim DE As DictionaryEntry
-			For Each DE In Me.m_HT1
+			For Each DE In Me.m_PropertiesByName
 				Dim P As BusinessProperty = CType(DE.Value, BusinessProperty)
 				RemoveHandler P.Changed, AddressOf Me.OnPropertyChanged
 				RemoveHandler P.Validate, AddressOf Me.OnPropertyValidate
 				P.Dispose()
 			Next
-			Me.m_HT1.Clear() : Me.m_HT1 = Nothing
-			Me.m_HT2.Clear() : Me.m_HT2 = Nothing
+			Me.m_PropertiesByName.Clear() : Me.m_PropertiesByName = Nothing
+			Me.m_PropertiesByAlias.Clear() : Me.m_PropertiesByAlias = Nothing
 			Me.m_HT3.Clear() : Me.m_HT3 = Nothing
 
 		End Sub
@@ -79,15 +80,15 @@ Namespace BusinessObjects
 		''' <summary>
 		''' The key is the SynchronizeWithProperty text exactly as registered, and Hashtable is
 		''' case-sensitive here, so sender.Name must match it in case. The listed names are
-		''' lowercased and so match m_HT1.
+		''' lowercased and so match m_PropertiesByName.
 		''' </summary>
 		Friend Sub Synchronize(ByVal sender As BusinessProperty)
 			If Me.m_SynchronizedProperties.ContainsKey(sender.Name) Then
 				Dim SynchronizedPropertyNames As String() = CType(Me.m_SynchronizedProperties.Item(sender.Name), String())
 				Dim i As Integer
 				For i = 0 To SynchronizedPropertyNames.Length - 1
-					If Me.m_HT1.ContainsKey(SynchronizedPropertyNames(i)) Then
-						Dim p As BusinessProperty = CType(Me.m_HT1.Item(SynchronizedPropertyNames(i)), BusinessProperty)
+					If Me.m_PropertiesByName.ContainsKey(SynchronizedPropertyNames(i)) Then
+						Dim p As BusinessProperty = CType(Me.m_PropertiesByName.Item(SynchronizedPropertyNames(i)), BusinessProperty)
 						Try
 							p.OverrideReadOnly(sender.m_Value)
 						Catch ex As Exception
@@ -112,17 +113,17 @@ Namespace BusinessObjects
 		Friend Function Add(ByVal p As Infos.PropertyInfo) As BusinessProperty
 			' The duplicate check runs before handlers are wired, so a rejected name leaves
 			' nothing registered.
-			If Me.m_HT1.ContainsKey(p.m_Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then Throw New ArgumentException("a property with this name already exists")
+			If Me.m_PropertiesByName.ContainsKey(p.m_Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then Throw New ArgumentException("a property with this name already exists")
 
 			Dim BusinessProperty As BusinessProperty = New BusinessProperty(p, Me.m_Portal, Me)
 			AddHandler BusinessProperty.Changed, AddressOf Me.OnPropertyChanged
 			AddHandler BusinessProperty.Validate, AddressOf Me.OnPropertyValidate
-			Me.m_HT1.Add(p.m_Name.ToLower(Globalization.CultureInfo.InvariantCulture), BusinessProperty)
+			Me.m_PropertiesByName.Add(p.m_Name.ToLower(Globalization.CultureInfo.InvariantCulture), BusinessProperty)
 			Me.RegisterSynchronisationInfo(BusinessProperty)
 			Return BusinessProperty
 		End Function
 		Public Function Add(ByVal Name As String, ByVal DataType As BusinessProperty.BusinessPropertyDataTypeEnum, Optional ByVal ListStrict As Boolean = True, Optional ByVal ContentType As Infos.PropertyInfo.ContentType = Infos.PropertyInfo.ContentType.ctNormal, Optional ByVal MaxLength As Integer = 0) As BusinessProperty
-			If Me.m_HT1.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then Throw New ArgumentException("property already exists")
+			If Me.m_PropertiesByName.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then Throw New ArgumentException("property already exists")
 			Dim BusinessProperty As BusinessProperty = New BusinessProperty(Name, DataType, Me.m_Portal, Me)
 			AddHandler BusinessProperty.Changed, AddressOf Me.OnPropertyChanged
 			AddHandler BusinessProperty.Validate, AddressOf Me.OnPropertyValidate
@@ -133,7 +134,7 @@ Namespace BusinessObjects
 			If DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tID OrElse DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tGUID OrElse DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tDate Then
 				BusinessProperty.m_Info.m_AllowNull = True
 			End If
-			Me.m_HT1.Add(Name.ToLower(Globalization.CultureInfo.InvariantCulture), BusinessProperty)
+			Me.m_PropertiesByName.Add(Name.ToLower(Globalization.CultureInfo.InvariantCulture), BusinessProperty)
 			Me.RegisterSynchronisationInfo(BusinessProperty)
 			Return BusinessProperty
 		End Function
@@ -160,13 +161,13 @@ Namespace BusinessObjects
 			Stream_Stream5
 		End Enum
 		Public Function Add(ByVal Name As String, ByVal StreamField As StreamTableField, ByVal DataType As BusinessProperty.BusinessPropertyDataTypeEnum, Optional ByVal ListStrict As Boolean = True, Optional ByVal MaxLength As Integer = 0) As BusinessProperty
-			If Me.m_HT1.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then Throw New ArgumentException("property already exists")
+			If Me.m_PropertiesByName.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then Throw New ArgumentException("property already exists")
 			Dim BusinessProperty As BusinessProperty = New BusinessProperty(Name, DataType, Me.m_Portal, Me)
 			AddHandler BusinessProperty.Changed, AddressOf Me.OnPropertyChanged
 			AddHandler BusinessProperty.Validate, AddressOf Me.OnPropertyValidate
 			BusinessProperty.m_Info.m_ListStrict = ListStrict
 			BusinessProperty.m_Info.m_MaxLength = MaxLength
-			Me.m_HT1.Add(Name.ToLower(Globalization.CultureInfo.InvariantCulture), BusinessProperty)
+			Me.m_PropertiesByName.Add(Name.ToLower(Globalization.CultureInfo.InvariantCulture), BusinessProperty)
 			' m_Field takes the enum member name, e.g. "Stream_Stream2".
 			BusinessProperty.m_Info.m_Field = StreamField.ToString
 
@@ -174,7 +175,7 @@ Namespace BusinessObjects
 			' "stream2_total". GetNames rebuilds the same text.
 			Dim t() As String = Split(BusinessProperty.m_Info.m_Field, "_")
 			Dim u As String = t(t.GetUpperBound(0)) & "_" & BusinessProperty.Name
-			Me.m_HT2.Add(u.ToLower(Globalization.CultureInfo.InvariantCulture), BusinessProperty)
+			Me.m_PropertiesByAlias.Add(u.ToLower(Globalization.CultureInfo.InvariantCulture), BusinessProperty)
 
 			' Properties in the same stream column share one BusinessStreamProperties bucket on
 			' the item. The first property for that column creates it.
@@ -224,30 +225,30 @@ Namespace BusinessObjects
 		''' entry and unhook its handlers. An unknown name throws.
 		''' </summary>
 		Public Sub Remove(ByVal Name As String)
-			If Me.m_HT1.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
-				Dim p As BusinessProperty = CType(Me.m_HT1.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
+			If Me.m_PropertiesByName.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
+				Dim p As BusinessProperty = CType(Me.m_PropertiesByName.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
 				RemoveHandler p.Changed, AddressOf Me.OnPropertyChanged
 				RemoveHandler p.Validate, AddressOf Me.OnPropertyValidate
-				Me.m_HT1.Remove(Name.ToLower(Globalization.CultureInfo.InvariantCulture))
-			ElseIf Me.m_HT2.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
-				Dim p As BusinessProperty = CType(Me.m_HT2.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
-				Me.m_HT2.Remove(Name.ToLower(Globalization.CultureInfo.InvariantCulture))
+				Me.m_PropertiesByName.Remove(Name.ToLower(Globalization.CultureInfo.InvariantCulture))
+			ElseIf Me.m_PropertiesByAlias.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
+				Dim p As BusinessProperty = CType(Me.m_PropertiesByAlias.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
+				Me.m_PropertiesByAlias.Remove(Name.ToLower(Globalization.CultureInfo.InvariantCulture))
 				Me.Remove(p.Name)
 			Else
 				Throw New ArgumentException("name doesn't exist: " & Name)
 			End If
 		End Sub
 		''' <summary>
-		''' Lookup order is m_HT1, m_HT2, then m_HT3; the first match wins. Matching is
-		''' case-insensitive through invariant lowercasing.
+		''' Lookup order is m_PropertiesByName, m_PropertiesByAlias, then m_HT3; the first match
+		''' wins. Matching is case-insensitive through invariant lowercasing.
 		''' </summary>
 		Default Public ReadOnly Property Item(ByVal Name As String) As BusinessProperty
 			<System.Diagnostics.DebuggerStepThrough()>
 			Get
-				If Me.m_HT1.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
-					Return CType(Me.m_HT1.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
-				ElseIf Me.m_HT2.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
-					Return CType(Me.m_HT2.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
+				If Me.m_PropertiesByName.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
+					Return CType(Me.m_PropertiesByName.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
+				ElseIf Me.m_PropertiesByAlias.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
+					Return CType(Me.m_PropertiesByAlias.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
 				ElseIf Me.m_HT3.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
 					Return CType(Me.m_HT3.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
 				Else
@@ -260,25 +261,25 @@ Namespace BusinessObjects
 			' Nothing compares equal to "" in VB, so it also returns False instead of failing on
 			' ToLower.
 			If Name = "" Then Return False
-			Return (Me.m_HT1.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) OrElse Me.m_HT2.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) OrElse Me.m_HT3.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)))
+			Return (Me.m_PropertiesByName.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) OrElse Me.m_PropertiesByAlias.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) OrElse Me.m_HT3.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)))
 		End Function
 		<System.Diagnostics.DebuggerStepThrough()>
 		Public Function Count() As Integer
-			Return Me.m_HT1.Count
+			Return Me.m_PropertiesByName.Count
 		End Function
 		<System.Diagnostics.DebuggerStepThrough()>
 		Public Function GetNames() As String()
 			' Sized for all three tables. Stream properties appear twice, once by plain name and
 			' once as "Stream2_Name".
-			Dim t(Me.m_HT1.Count - 1 + Me.m_HT2.Count + Me.m_HT3.Count) As String
+			Dim t(Me.m_PropertiesByName.Count - 1 + Me.m_PropertiesByAlias.Count + Me.m_HT3.Count) As String
 			Dim DE As DictionaryEntry
 			Dim p As BusinessProperty
 			Dim i As Integer
-			For Each DE In Me.m_HT1
+			For Each DE In Me.m_PropertiesByName
 				t(i) = CType(DE.Value, BusinessProperty).Name
 				i = i + 1
 			Next
-			For Each DE In Me.m_HT2
+			For Each DE In Me.m_PropertiesByAlias
 				p = CType(DE.Value, BusinessProperty)
 				Dim X() As String = Split(p.m_Info.m_Field, "_")
 				t(i) = X(X.GetUpperBound(0)) & "_" & p.Name
