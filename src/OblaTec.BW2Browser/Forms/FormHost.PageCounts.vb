@@ -34,8 +34,8 @@ Partial Public Class FormHost
 
 #Region "Properties"
 
-    ' The getter is joined to the setter in FormHost.8.vb (one property); this read-only piece is
-    ' left out of the build.
+    ' The getter is joined to the setter in FormHost.Splitters.vb (one property); this read-only
+    ' piece is left out of the build.
 #If FORMHOST_FIELDS_REPEATED Then
     Public ReadOnly Property AllowedSplitterFeature(ByVal splitterDirection As Skin.SplitterDirection) As Skin.SplitterFeature
         Get

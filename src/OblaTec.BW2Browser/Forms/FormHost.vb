@@ -135,7 +135,8 @@ Namespace Forms
         Private m_MouseDownOffsetX As Integer
         Private m_raisingEvent As Boolean
 
-        ' Declared in FormHost.2.vb (with its instance); this repeat is left out of the build.
+        ' Declared in FormHost.ConstructorsAndStatusBar.vb (with its instance); this repeat is left
+        ' out of the build.
 #If FORMHOST_FIELDS_REPEATED Then
         Private WithEvents m_AsyncPageControlCount As AsyncGetTableConsumer
 #End If
