@@ -299,9 +299,7 @@ Namespace BusinessObjects
         End Function
 
         Public Function GetDataTableNames() As String
-            Dim S As String
-            S = Trim(CType(Properties("Runtime_TableNames").Value, String))
-            Return S
+            Return Trim(CType(Properties("Runtime_TableNames").Value, String))
         End Function
 
         Public Function GetDataTableDefinition() As Table
@@ -309,21 +307,15 @@ Namespace BusinessObjects
         End Function
 
         Public Function GetBaseTableName() As String
-            Dim S As String
-            S = Trim(CType(Properties("Runtime_BaseTableName").Value, String))
-            Return S
+            Return Trim(CType(Properties("Runtime_BaseTableName").Value, String))
         End Function
 
         Public Function GetBaseTableDropStatement() As String
-            Dim S As String
-            S = Trim(CType(Properties("Runtime_DropBaseTableStatement").Value, String))
-            Return S
+            Return Trim(CType(Properties("Runtime_DropBaseTableStatement").Value, String))
         End Function
 
         Public Function GetBaseTableCreateStatement() As String
-            Dim S As String
-            S = Trim(CType(Properties("Runtime_CreateBaseTableStatement").Value, String))
-            Return S
+            Return Trim(CType(Properties("Runtime_CreateBaseTableStatement").Value, String))
         End Function
 
         Public Function GetDataTable(ByVal AdditionalWhere As String, ByVal Aggregate As String, ByVal AggregateFunction As String, ByVal Rows() As String, ByVal Columns() As String) As Table
