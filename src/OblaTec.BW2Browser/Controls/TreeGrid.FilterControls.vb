@@ -75,7 +75,7 @@ Namespace Controls
                             End If
                             ' A boolean property with no value gives no condition, even if a text
                             ' was taken above.
-                            If curFilter.Prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean Then  'issue 3970
+                            If curFilter.Prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tBoolean Then
                                 If curFilter.Prop.Value Is Nothing Then
                                     str = ""
                                 End If
@@ -210,14 +210,14 @@ Namespace Controls
                     'Variables are initialized to child forms (editor, formateditor) afterwards. At client registration, namely. This is not enough for a first customization and occurs when.
                     bFilter = False
                 End If
-                'cd 14716, issue 6162: no automatic filtering when the property is changed by the user.
+                'No automatic filtering when the property is changed by the user.
                 If m_IgnoreRefreshData = False Then
                     ' Errors are caught so that a failing refresh does not escape the
                     ' property-change event. Developers see the raw message, other users a
                     ' localized caption, and both cases are logged.
                     Try
                         RefreshDataInner(bFilter, True) 'This one has to reset the selection, because it may be in a just filtered-out location
-                    Catch ex As Exception 'Issue 8250: no dev tools at client side
+                    Catch ex As Exception 'No dev tools at client side
                         If Me.IsUserSolutionDeveloper Then
                             BalloonBox(ex.Message, m_txtTitleBW2Notification, "msgbox2", Nothing, Nothing)
                         Else
@@ -589,7 +589,7 @@ Namespace Controls
             m_IgnoreRefreshData = True
             Try
                 For Each CurrentFilterControl As Grid.Filters.FilterControl In m_FilterControls
-                    'Initialize Filtercontrol CD 16394
+                    'Initialize Filtercontrol
 
                     CurrentFilterControl.SetProp()
                     CurrentFilterControl.SetCaption()
