@@ -21,7 +21,7 @@ Namespace Controls
         Private m_TextOffset As Integer = 2
         Private m_SpaceBetween As Integer = 4
         Private m_MaxWidth As Integer = 0
-        Private m_DropDownIconWidth As Integer = CInt(10)
+        Private m_DropDownIconWidth As Integer = 10
         ''' <summary>
         ''' The icon size follows the skin zoom. For example, at zoom 1.5 it is 24 pixels.
         ''' </summary>
@@ -65,9 +65,9 @@ Namespace Controls
             borderWidth = Math.Max(borderWidth, textWidth)
             m_MaxWidth = borderWidth
             If (Not Vertical) Then
-                Size = New Size(CInt(CInt(borderWidth + iconWidth) + CInt(10)), CInt(Skin.ControlSkin.MenuItemHeight))
+                Size = New Size(borderWidth + iconWidth + 10, Skin.ControlSkin.MenuItemHeight)
             Else
-                Size = New Size(CInt(Skin.ControlSkin.MenuItemHeight), CInt(CInt(borderWidth + iconWidth) + CInt(10)))
+                Size = New Size(Skin.ControlSkin.MenuItemHeight, borderWidth + iconWidth + 10)
             End If
         End Sub
 
@@ -100,7 +100,7 @@ Namespace Controls
 
                 Skin.ControlSkin.DrawMenuItemBackground(Draw, m_HoverRectangle, Item.SubStyle, m_Bar.DefaultItemSubStyle, buttonState)
 
-                Skin.ControlSkin.DrawMenuItemBorder(Draw, New Rectangle(Nothing, Size), Size.Width - m_DropDownIconWidth, 0, CInt(m_DropDownIconWidth), Size.Height, Item.SubStyle, m_Bar.DefaultItemSubStyle, ControlState.Hover)
+                Skin.ControlSkin.DrawMenuItemBorder(Draw, New Rectangle(Nothing, Size), Size.Width - m_DropDownIconWidth, 0, m_DropDownIconWidth, Size.Height, Item.SubStyle, m_Bar.DefaultItemSubStyle, ControlState.Hover)
 
             End If
             If Not Item.Enabled OrElse Not m_Bar.Enabled Then
@@ -118,7 +118,7 @@ Namespace Controls
             End If
             ' Pressed flags are removed from the half the cursor is not over, so only one half
             ' ever looks pressed.
-            If (x > (CInt((Size.Width - m_DropDownIconWidth)))) Then
+            If (x > (Size.Width - m_DropDownIconWidth)) Then
                 dropDownIconState = ((dropDownIconState And Not ControlState.Pressing) And Not ControlState.Pressed)
             Else
                 buttonState = ((buttonState And Not ControlState.Pressing) And Not ControlState.Pressed)
@@ -157,7 +157,7 @@ Namespace Controls
             End Try
 
             Try
-                Skin.ControlSkin.DrawImage(Draw, New Rectangle(CInt(Size.Width - m_DropDownIconWidth), 0, CInt(Size.Width - m_DropDownIconWidth), Size.Height), "DropDownToolBarButton", dropDownIconState, New IconInfo(IconAlignment.Left, IconAlignment.Center))
+                Skin.ControlSkin.DrawImage(Draw, New Rectangle(Size.Width - m_DropDownIconWidth, 0, Size.Width - m_DropDownIconWidth, Size.Height), "DropDownToolBarButton", dropDownIconState, New IconInfo(IconAlignment.Left, IconAlignment.Center))
             Catch
             End Try
         End Sub
@@ -167,7 +167,7 @@ Namespace Controls
         ''' the list.
         ''' </summary>
         Protected Overrides Sub OnMouseDown(x As Integer, y As Integer, Button As MouseButtons)
-            Dim itemRectangle As Rectangle = New Rectangle(0, 0, CInt(Size.Width - m_DropDownIconWidth), Me.Size.Height)
+            Dim itemRectangle As Rectangle = New Rectangle(0, 0, Size.Width - m_DropDownIconWidth, Me.Size.Height)
             Dim itm As DropDownButtonMenuItem = CType(Item, DropDownButtonMenuItem)
 
             If itemRectangle.Contains(x, y) Then
