@@ -65,9 +65,9 @@ Namespace Controls
             borderWidth = Math.Max(borderWidth, textWidth)
             m_MaxWidth = borderWidth
             If (Not Vertical) Then
-                Size = New Size(borderWidth + iconWidth + 10, Skin.ControlSkin.MenuItemHeight)
+                Size = New Size(borderWidth + iconWidth + m_DropDownIconWidth, Skin.ControlSkin.MenuItemHeight)
             Else
-                Size = New Size(Skin.ControlSkin.MenuItemHeight, borderWidth + iconWidth + 10)
+                Size = New Size(Skin.ControlSkin.MenuItemHeight, borderWidth + iconWidth + m_DropDownIconWidth)
             End If
         End Sub
 
