@@ -72,9 +72,9 @@ Namespace Controls
                 borderWidth = Math.Max(borderWidth, textWidth)
             End If
             If (Not Vertical) Then
-                Size = New Size(borderWidth, CInt(Skin.ControlSkin.MenuItemHeight))
+                Size = New Size(borderWidth, Skin.ControlSkin.MenuItemHeight)
             Else
-                Size = New Size(CInt(Skin.ControlSkin.MenuItemHeight), borderWidth)
+                Size = New Size(Skin.ControlSkin.MenuItemHeight, borderWidth)
             End If
         End Sub
 
@@ -112,7 +112,7 @@ Namespace Controls
 
             Skin.ControlSkin.DrawTextAndImage(Draw, New Rectangle(Nothing, Me.Size), ControlState.Enabled, Item.CurrentCaption, Nothing, New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter), Nothing)
             Try
-                Skin.ControlSkin.DrawImage(Draw, New Rectangle(CInt(CInt(Size.Width - ButtonSize) + 1), 2, 16, 16), "DropDownToolBarButton", buttonState, New IconInfo(IconAlignment.Center, IconAlignment.Center))
+                Skin.ControlSkin.DrawImage(Draw, New Rectangle(Size.Width - ButtonSize + 1, 2, 16, 16), "DropDownToolBarButton", buttonState, New IconInfo(IconAlignment.Center, IconAlignment.Center))
             Catch
             End Try
 
