@@ -71,10 +71,10 @@ Namespace Controls
       ' The maximum must stay above the minimum. Both zero gives 0..10. Min 5 with max entered as
       ' 3 gives max 15.
       If Axis.m_MaxEntered = 0 AndAlso Axis.m_MinEntered = 0 Then
-        Axis.m_MaxEntered = CDec(10)
+        Axis.m_MaxEntered = 10
         BItem.Properties("ChartAxisMax").Value = Axis.m_MaxEntered
       ElseIf Axis.m_MaxEntered <= Axis.m_MinEntered Then
-        Axis.m_MaxEntered = Axis.m_MinEntered + CDec(10)
+        Axis.m_MaxEntered = Axis.m_MinEntered + 10
         BItem.Properties("ChartAxisMax").Value = Axis.m_MaxEntered
       End If
     End Sub
@@ -90,10 +90,10 @@ Namespace Controls
       ' Both zero gives 0..10 by raising the maximum. A minimum at or above the maximum is moved
       ' 10 below it, e.g. max 20 with min entered as 25 gives min 10.
       If Axis.m_MinEntered = 0 AndAlso Axis.m_MaxEntered = 0 Then
-        Axis.m_MaxEntered = CDec(10)
+        Axis.m_MaxEntered = 10
         BItem.Properties("ChartAxisMax").Value = Axis.m_MaxEntered
       ElseIf Axis.m_MinEntered >= Axis.m_MaxEntered Then
-        Axis.m_MinEntered = Axis.m_MaxEntered - CDec(10)
+        Axis.m_MinEntered = Axis.m_MaxEntered - 10
         BItem.Properties("ChartAxisMin").Value = Axis.m_MinEntered
       End If
     End Sub
