@@ -346,7 +346,7 @@ Namespace Controls
                             End Select
                     End Select
 
-                    For i As Integer = 0 To CInt(countDates) - 1
+                    For i As Integer = 0 To countDates - 1
                         dateKey = Format(StartDate, dateFormat)
                         ' The key is the date text, so calling this again with an overlapping
                         ' range adds no duplicates.
