@@ -389,7 +389,7 @@ Namespace Controls
             Writer.Write(CByte(m_Alignment))
             ' Every FontStyle flag fits in a byte.
             Writer.Write(CByte(m_FontStyle))
-            Writer.Write(CSng(m_FontSize))
+            Writer.Write(m_FontSize)
             ' This test is also true for Nothing, which is therefore written as "".
             If FontName = "" Then
                 Writer.Write("")
