@@ -2375,7 +2375,7 @@ Namespace Controls
         ''' </summary>
         Private Sub SelectNextActiveTag(ByVal selectedTag As TagInput, ByVal key As Keys)
             If key = Keys.None Then Exit Sub
-            m_SelectedTags.Remove(CType(selectedTag, TagInput))
+            m_SelectedTags.Remove(selectedTag)
             If m_SelectedTags.Count > 0 Then Exit Sub
 
             Dim i As Integer = 0
@@ -3111,7 +3111,7 @@ Namespace Controls
                     AndAlso tag.ItemID = m_SelectedDropDownItem.ItemID _
                     AndAlso tag.ItemBOID = m_SelectedDropDownItem.ItemBOID _
                     AndAlso l.Item(i).Enabled Then
-                        m_SelectedDropDownItem = CType(tag, TagInput)
+                        m_SelectedDropDownItem = tag
                         l.Item(i).Selected = True
                         findSelectedDropDownItem = True
                         Exit For
