@@ -643,7 +643,7 @@ Namespace Controls
                 If m_RowNodes(0).ChildCount > 0 Then
                   Dim FirstOrLastNodeIndex As Int32
 
-                  If CType(currentKey, System.Windows.Forms.Keys) = Keys.Home Then
+                  If currentKey = Keys.Home Then
                     FirstOrLastNodeIndex = Me.GetFirstNodeIndex(False, True)
                   Else
                     FirstOrLastNodeIndex = Me.GetLastNodeIndex(False, True)
