@@ -1,6 +1,6 @@
 namespace Nortavex.Controls.ResourceDisposition
 {
-    public class ResourceInfo : BaseEntityInfo
+    public partial class ResourceInfo : BaseEntityInfo
     {
         /// <summary>
         /// Supplies the time periods for this resource; may be left unset, since nothing here
