@@ -421,11 +421,10 @@ namespace Nortavex.Controls.PortalAdministration.CurrentActivitiesOverview
                     "gridColumn_LockedUser" => (sender as DevExpress.XtraGrid.Views.Grid.GridView).GetRow(e.RowHandle) as LockedItemInfo,
                     _ => null,
                 };
-                var session = item as LockedItemInfo;
                 var id = e.Column.Name switch
                 {
-                    "gridColumn_Record" => session.LockedItemID,
-                    "gridColumn_LockedUser" => session.UserId,
+                    "gridColumn_Record" => item.LockedItemID,
+                    "gridColumn_LockedUser" => item.UserId,
                     _ => 0,
                 };
 
@@ -452,10 +451,9 @@ namespace Nortavex.Controls.PortalAdministration.CurrentActivitiesOverview
                     "gridColumn_SessionUser" => (sender as DevExpress.XtraGrid.Views.Grid.GridView).GetRow(e.RowHandle) as SessionInfo,
                     _ => null,
                 };
-                var session = item as SessionInfo;
                 var id = e.Column.Name switch
                 {
-                    "gridColumn_SessionUser" => session.UserId,
+                    "gridColumn_SessionUser" => item.UserId,
                     _ => 0,
                 };
 
@@ -479,10 +477,9 @@ namespace Nortavex.Controls.PortalAdministration.CurrentActivitiesOverview
                     "gridColumn_CheckedOutDoc_LockedBy" => (sender as DevExpress.XtraGrid.Views.Grid.GridView).GetRow(e.RowHandle) as CheckedOutDocsInfo,
                     _ => null,
                 };
-                var document = item as CheckedOutDocsInfo;
                 var id = e.Column.Name switch
                 {
-                    "gridColumn_CheckedOutDoc_LockedBy" => document.LockedByUserId,
+                    "gridColumn_CheckedOutDoc_LockedBy" => item.LockedByUserId,
                     _ => 0,
                 };
 
