@@ -34,9 +34,9 @@ namespace Nortavex.Controls.Preview.PaymentOrder
             // column even though the designer makes it visible.
             colCashDiscount.Visible = options.Type == PaymentOrderTypeEnum.Creditor;
 
-            colType.ImageOptions.Image = (System.Drawing.Image)options.Images.GetImage("table_columnheader_objecttype");
-            colPriority.ImageOptions.Image = (System.Drawing.Image)options.Images.GetImage("table_columnheader_priority");
-            colFlag.ImageOptions.Image = (System.Drawing.Image)options.Images.GetImage("table_columnheader_flag");
+            colType.ImageOptions.Image = options.Images.GetImage("table_columnheader_objecttype");
+            colPriority.ImageOptions.Image = options.Images.GetImage("table_columnheader_priority");
+            colFlag.ImageOptions.Image = options.Images.GetImage("table_columnheader_flag");
 
             // The three picture columns are unbound Object columns, so the grid raises this event
             // for their cell values; only columns in pictureNames get a value, others fall through
@@ -46,7 +46,7 @@ namespace Nortavex.Controls.Preview.PaymentOrder
                 if (pictureNames.TryGetValue(e.Column, out Func<PaymentOrderItemModel, string> getter))
                 {
                     var name = getter(e.Row as PaymentOrderItemModel);
-                    e.Value = ((System.Drawing.Image)options.Images.GetImage(name)).ConvertToBytes();
+                    e.Value = options.Images.GetImage(name).ConvertToBytes();
                 }
             };
 
