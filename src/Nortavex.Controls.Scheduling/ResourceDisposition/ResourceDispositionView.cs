@@ -601,7 +601,7 @@ namespace Nortavex.Controls.ResourceDisposition
             var gotoButton = new BarButtonItem();
             gotoButton.Caption = Config.BusinessItem.Portal.Translation.GetTranslationText(CaptionForGotoToday);
             gotoButton.ImageOptions.LargeImage =
-                (Image)Config.BusinessItem.Portal.Images.GetImage(ImageNameForGotoToday, new Size(32, 32));
+                Config.BusinessItem.Portal.Images.GetImage(ImageNameForGotoToday, new Size(32, 32));
             gotoButton.ItemClick += (s, e) => schedulerControl.GoToDate(DateTime.Now);
             ribbonControl.Items.Add(gotoButton);
             viewPageGroup.ItemLinks.Add(gotoButton);
@@ -609,7 +609,7 @@ namespace Nortavex.Controls.ResourceDisposition
             var gotoDateButton = new BarButtonItem();
             gotoDateButton.Caption = Config.BusinessItem.Portal.Translation.GetTranslationText(CaptionForGotoDate);
             gotoDateButton.ImageOptions.LargeImage =
-                (Image)Config.BusinessItem.Portal.Images.GetImage(ImageNameForGotoDate, new Size(32, 32));
+                Config.BusinessItem.Portal.Images.GetImage(ImageNameForGotoDate, new Size(32, 32));
             gotoDateButton.ItemClick += (s, e) => GotoDate();
             ribbonControl.Items.Add(gotoDateButton);
             viewPageGroup.ItemLinks.Add(gotoDateButton);
@@ -631,7 +631,7 @@ namespace Nortavex.Controls.ResourceDisposition
                 timeScaleSwitchButton.ItemClick += (s, e) => { SetTimeScale(scale.Key); };
 
                 timeScaleSwitchButton.ImageOptions.LargeImage =
-                    (Image)Config.BusinessItem.Portal.Images.GetImage(scale.Value.Item2, new Size(32, 32));
+                    Config.BusinessItem.Portal.Images.GetImage(scale.Value.Item2, new Size(32, 32));
                 ribbonControl.Items.Add(timeScaleSwitchButton);
                 // Minutes is the first scale in the table, so a separator starts the scale
                 // buttons.
