@@ -146,7 +146,7 @@ namespace Nortavex.Controls.Pivot
 			using (var fileStream = new FileStream(_portal.TempPath + fileName, FileMode.Create)) {
 				// Written as UTF-16 with tab separators; values that contain tabs or line breaks
 				// will shift columns in the import.
-				using (var streamWriter = new StreamWriter((Stream)fileStream, Encoding.Unicode)) {
+				using (var streamWriter = new StreamWriter(fileStream, Encoding.Unicode)) {
 					var columns = new List<DataColumn>();
 					for (var i = 0; i < dataTable.Columns.Count; i++) {
 						columns.Add(dataTable.Columns[i]);
