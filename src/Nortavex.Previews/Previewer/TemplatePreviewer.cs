@@ -56,7 +56,7 @@ namespace Nortavex.Previews.Previewer
         public void Init(IPreviewDataProvider dataProvider, PreviewInfo preview)
         {
             this.Preview = preview;
-            string templateLayoutSource = dataProvider.GetTemplateLayoutSource((ViewTemplateInfo)this.ViewType);
+            string templateLayoutSource = dataProvider.GetTemplateLayoutSource(this.ViewType);
 
             // The transform is optional. When it is present, it is applied to the raw template XML
             // before deserialization, so it can change which view type is chosen.
