@@ -124,7 +124,7 @@ namespace Nortavex.Controls.Navigation
 
         protected BarButtonItem CreateButtonItem(string rootKey, MenuItem mi, bool showGlyph)
         {
-            return CreateButtonItem(rootKey, mi, (DropDownButtonMenuItem)null, showGlyph);
+            return CreateButtonItem(rootKey, mi, null, showGlyph);
         }
         /// <summary>
         /// A non-null replace result means the item was already present, and null is returned so

@@ -123,7 +123,7 @@ namespace Nortavex.Controls.SpreadSheet
 		/// fixed after construction.
 		/// </summary>
 		internal CellChanged(int SheetIndex, string SheetName, int ColumnIndex, int RowIndex, string Value, string Formula, string OldValue, string OldFormula)
-			: base("CellChanged", (Hashtable)null)
+			: base("CellChanged", null)
 		{
 			this.SheetIndex = SheetIndex;
 			this.SheetName = SheetName;

@@ -618,7 +618,7 @@ namespace Nortavex.Controls.CRM.Documents
                 // The final false argument asks for a further page rather than a fresh load. The
                 // returned rows are appended to the list already bound to the grid, so the grid's
                 // data source must stay a List<DocumentItemInfo> for the append to work.
-                var rows = await info.documentExplorerViewController.GetViewData(i, currentFilterText, hostControl.FilterSQL, NavigationItemFolderList, RootFoldersList, false) as List<DocumentItemInfo>;
+                var rows = await info.documentExplorerViewController.GetViewData(i, currentFilterText, hostControl.FilterSQL, NavigationItemFolderList, RootFoldersList, false);
                 documentExplorerGridControl.BeginUpdate();
                 try
                 {
@@ -712,7 +712,7 @@ namespace Nortavex.Controls.CRM.Documents
                 // The true argument requests a fresh first page. The result replaces the grid's
                 // data source and triggers DataSourceChanged.
                 SetDataSource(await info.documentExplorerViewController.GetViewData(i, currentFilterText, hostControl.FilterSQL, NavigationItemFolderList,
-                    RootFoldersList, true) as List<DocumentItemInfo>);
+                    RootFoldersList, true));
             });
 
             refreshMenuItem.Enabled = true;
