@@ -29,7 +29,7 @@ namespace Nortavex.Controls.Explorer
 		private readonly Size size = new Size(266, 100);
 
 		private readonly Color backColor = Color.FromArgb(140, 144, 5);
-		private readonly Color foreCore = Color.White;
+		private readonly Color foreColor = Color.White;
 
 		public AlertViewItem Item { get; private set; }
 
@@ -43,8 +43,8 @@ namespace Nortavex.Controls.Explorer
 			this.interactiveContext = interactiveContext;
 			this.Item = item;
 
-			AppearanceText.ForeColor = this.foreCore;
-			AppearanceCaption.ForeColor = this.foreCore;
+			AppearanceText.ForeColor = this.foreColor;
+			AppearanceCaption.ForeColor = this.foreColor;
 			this.AllowHotTrack = false;
 			this.AutoFormDelay = this.Item.DelayInMilliseconds;
 
