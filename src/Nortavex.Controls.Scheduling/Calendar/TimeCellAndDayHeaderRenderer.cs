@@ -124,20 +124,20 @@ namespace Nortavex.Controls.Calendar
 
             // A range matches only when it fully contains the cell's interval, so partly covered
             // slots stay uncoloured.
-            var lasoperAppearanceInfos = _callAppearanceInfos.Where(x => x.TimeInterval.Contains(timeCell.Interval)).ToList();
+            var matchingAppearanceInfos = _callAppearanceInfos.Where(x => x.TimeInterval.Contains(timeCell.Interval)).ToList();
 
-            if (lasoperAppearanceInfos.Any())
+            if (matchingAppearanceInfos.Any())
             {
-                sortedEventColor = lasoperAppearanceInfos.First().BorderColor;
-                timeCell.Appearance.BackColor = lasoperAppearanceInfos.First().BgColor;
-                timeCell.Appearance.ForeColor = lasoperAppearanceInfos.First().TextColor;
-                timeCell.Appearance.Image = lasoperAppearanceInfos.First().BgImage;
+                sortedEventColor = matchingAppearanceInfos.First().BorderColor;
+                timeCell.Appearance.BackColor = matchingAppearanceInfos.First().BgColor;
+                timeCell.Appearance.ForeColor = matchingAppearanceInfos.First().TextColor;
+                timeCell.Appearance.Image = matchingAppearanceInfos.First().BgImage;
 
                 // With several matching ranges, the earliest-starting colour is blended with the
                 // latest-starting one, weighted by the first colour's alpha.
-                if (lasoperAppearanceInfos.Count > 1)
+                if (matchingAppearanceInfos.Count > 1)
                 {
-                    Color sourceColor = lasoperAppearanceInfos.Last().BgColor;
+                    Color sourceColor = matchingAppearanceInfos.Last().BgColor;
                     Color destColor = timeCell.Appearance.BackColor;
                     timeCell.Appearance.BackColor = SchedulerHelper.Blend(destColor, sourceColor, destColor.A / (double)255);
                 }
