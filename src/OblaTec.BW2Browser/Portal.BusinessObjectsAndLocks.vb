@@ -533,7 +533,7 @@ Partial Public Class Portal
     Return ""
   End Function
 
-  ' RegistryEntry is declared in Portal.18.vb (readable and writable); this read-only repeat is
+  ' RegistryEntry is declared in Portal.RegistryAndItemInfo.vb (readable and writable); this read-only repeat is
   ' left out of the build.
 #If PORTAL_MEMBERS_REPEATED Then
   Public ReadOnly Property RegistryEntry(ByVal EntryGuid As String) As String
