@@ -66,26 +66,26 @@ namespace Nortavex.Business.EmailAccount
 
             // Each field is filled only while still zero, so the first matching row wins; rows
             // come ordered by Active descending, so active rows precede inactive (0) ones.
-            for (int num = 0; num <= t.RowCount - 1; num++)
+            for (int row = 0; row <= t.RowCount - 1; row++)
             {
-                long valueAsInt = t.GetValueAsInt64(num, 0);
-                long valueAsInt2 = t.GetValueAsInt64(num, 1);
-                var businessObjectInfo = bi.Portal.ConfigurationInfo.BusinessObjectInfos[valueAsInt2];
+                long itemId = t.GetValueAsInt64(row, 0);
+                long itemBoid = t.GetValueAsInt64(row, 1);
+                var businessObjectInfo = bi.Portal.ConfigurationInfo.BusinessObjectInfos[itemBoid];
                 if (businessObjectInfo[bi.Properties["Activity_Account_ID"].BrowseGUID])
                 {
                     if (bi.Properties["Activity_Account_ID"].ValueAsInt64 == 0L)
                     {
-                        bi.Properties["Activity_Account_ID"].Value = valueAsInt;
+                        bi.Properties["Activity_Account_ID"].Value = itemId;
                     }
                 }
                 else if (businessObjectInfo[bi.Properties["Activity_AccountContact_ID"].BrowseGUID])
                 {
                     if (bi.Properties["Activity_AccountContact_ID"].ValueAsInt64 == 0L)
                     {
-                        bi.Properties["Activity_AccountContact_ID"].Value = valueAsInt;
+                        bi.Properties["Activity_AccountContact_ID"].Value = itemId;
                         // Setting a contact also replaces the customer with the contact's own
                         // customer.
-                        bi.Properties["Activity_Account_ID"].Value = bi.GetSQLValue(string.Format("SELECT AccountContact_Account_ID FROM terpAccountsContacts WHERE AccountContact_ID = {0}", valueAsInt));
+                        bi.Properties["Activity_Account_ID"].Value = bi.GetSQLValue(string.Format("SELECT AccountContact_Account_ID FROM terpAccountsContacts WHERE AccountContact_ID = {0}", itemId));
                     }
                 }
                 else if (businessObjectInfo.ID == Constants.Accounts.Objects.PrivateContact.Id)
@@ -96,22 +96,22 @@ namespace Nortavex.Business.EmailAccount
                         // assigned staff member; exactly one row must match.
                         var privateContactQuery = string.Format(
                             "SELECT PersonnelContact_ID FROM terpPersonnelsContacts WHERE PersonnelContact_ID = {0} AND PersonnelContact_Personnel_ID = {1} AND PersonnelContact_Active = 1",
-                            valueAsInt,
+                            itemId,
                             bi.Properties["Activity_AssignedTo_Personnel_ID"].ValueAsInt64);
 
-                        Table findedPrivateContacts = bi.Portal.GetTableNoCacheUpdate(privateContactQuery);
-                        if (findedPrivateContacts.RowCount == 1)
+                        Table foundPrivateContacts = bi.Portal.GetTableNoCacheUpdate(privateContactQuery);
+                        if (foundPrivateContacts.RowCount == 1)
                         {
-                            bi.Properties["Activity_PersonnelContact_ID"].Value = findedPrivateContacts.GetValueAsInt64(0, 0);
+                            bi.Properties["Activity_PersonnelContact_ID"].Value = foundPrivateContacts.GetValueAsInt64(0, 0);
                         }
                     }
                 }
                 else if (
                     businessObjectInfo[bi.Properties["Activity_AssignedFrom_Personnel_ID"].BrowseGUID] &&
                     bi.Properties["Activity_Personnel_ID"].ValueAsInt64 == 0L &&
-                    bi.Properties["Activity_AssignedTo_Personnel_ID"].ValueAsInt64 != valueAsInt)
+                    bi.Properties["Activity_AssignedTo_Personnel_ID"].ValueAsInt64 != itemId)
                 {
-                    bi.Properties["Activity_Personnel_ID"].Value = valueAsInt;
+                    bi.Properties["Activity_Personnel_ID"].Value = itemId;
                 }
             }
         }
@@ -204,21 +204,21 @@ WHERE
             {
                 // Links to the root of the conversation: the found activity's parent, or the
                 // activity itself if it has none.
-                long valueAsInt = t.GetValueAsInt64(0, 1);
-                if (valueAsInt == 0L)
+                long rootActivityId = t.GetValueAsInt64(0, 1);
+                if (rootActivityId == 0L)
                 {
-                    valueAsInt = t.GetValueAsInt64(0, 0);
+                    rootActivityId = t.GetValueAsInt64(0, 0);
                 }
 
-                long valueAsInt2 = t.GetValueAsInt64(0, 2);
-                long valueAsInt3 = t.GetValueAsInt64(0, 3);
-                bi.Properties["Activity_Activity_ID"].Value = valueAsInt;
+                long projectId = t.GetValueAsInt64(0, 2);
+                long projectTaskId = t.GetValueAsInt64(0, 3);
+                bi.Properties["Activity_Activity_ID"].Value = rootActivityId;
                 // Project and task are copied only when a project was found and none is set yet,
                 // so an existing project is kept.
-                if (valueAsInt2 != 0L && bi.Properties["Activity_Project_ID"].IsEmpty)
+                if (projectId != 0L && bi.Properties["Activity_Project_ID"].IsEmpty)
                 {
-                    bi.Properties["Activity_Project_ID"].Value = valueAsInt2;
-                    bi.Properties["Activity_ProjectTask_ID"].Value = valueAsInt3;
+                    bi.Properties["Activity_Project_ID"].Value = projectId;
+                    bi.Properties["Activity_ProjectTask_ID"].Value = projectTaskId;
                 }
             }
         }
