@@ -111,8 +111,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
         {
             base.OnCreate();
             taxcodeService = new SingleDocumentTaxcodeService(base.Portal);
-            RuntimeProperty[] array = documentItemRuntimeProperties;
-            foreach (RuntimeProperty runtimeProperty in array)
+            foreach (RuntimeProperty runtimeProperty in documentItemRuntimeProperties)
             {
                 AddDocumentItemRuntimeProperty(runtimeProperty, DebitPrefix);
                 AddDocumentItemRuntimeProperty(runtimeProperty, CreditPrefix);
