@@ -116,24 +116,24 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
                 AddDocumentItemRuntimeProperty(runtimeProperty, DebitPrefix);
                 AddDocumentItemRuntimeProperty(runtimeProperty, CreditPrefix);
             }
-            BusinessProperty businessProperty = base.Properties.Add(TaxcodePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
-            businessProperty.BrowseGUID = Constants.Finance.Objects.TaxCode.Guid;
-            businessProperty.MustNotSave = false;
-            BusinessProperty businessProperty2 = base.Properties.Add(TaxcodeAccountingSidePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
-            businessProperty2.BrowseGUID = Constants.Finance.Objects.AccountingSide.Guid;
-            businessProperty2.MustNotSave = false;
-            BusinessProperty businessProperty3 = base.Properties.Add(TransactionTextPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal);
-            businessProperty3.RequiresValue = true;
-            businessProperty3.MustNotSave = false;
-            BusinessProperty businessProperty4 = base.Properties.Add(CompanyPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
-            businessProperty4.RequiresValue = true;
-            businessProperty4.BrowseGUID = Constants.Organization.Objects.Company.Guid;
-            businessProperty4.MustNotSave = false;
-            BusinessProperty businessProperty5 = base.Properties.Add(CompanySitePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
-            businessProperty5.RequiresValue = true;
-            businessProperty5.BrowseGUID = Constants.Organization.Objects.CompanySite.Guid;
-            businessProperty5.MustNotSave = false;
-            UpdateTaxcodeAccoundingSide();
+            BusinessProperty taxcodeProperty = base.Properties.Add(TaxcodePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
+            taxcodeProperty.BrowseGUID = Constants.Finance.Objects.TaxCode.Guid;
+            taxcodeProperty.MustNotSave = false;
+            BusinessProperty accountingSideProperty = base.Properties.Add(TaxcodeAccountingSidePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
+            accountingSideProperty.BrowseGUID = Constants.Finance.Objects.AccountingSide.Guid;
+            accountingSideProperty.MustNotSave = false;
+            BusinessProperty transactionTextProperty = base.Properties.Add(TransactionTextPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, PropertyInfo.ContentType.ctNormal);
+            transactionTextProperty.RequiresValue = true;
+            transactionTextProperty.MustNotSave = false;
+            BusinessProperty companyProperty = base.Properties.Add(CompanyPropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
+            companyProperty.RequiresValue = true;
+            companyProperty.BrowseGUID = Constants.Organization.Objects.Company.Guid;
+            companyProperty.MustNotSave = false;
+            BusinessProperty companySiteProperty = base.Properties.Add(CompanySitePropertyName, BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, PropertyInfo.ContentType.ctNormal);
+            companySiteProperty.RequiresValue = true;
+            companySiteProperty.BrowseGUID = Constants.Organization.Objects.CompanySite.Guid;
+            companySiteProperty.MustNotSave = false;
+            UpdateTaxcodeAccountingSide();
         }
 
         private void AddDocumentItemRuntimeProperty(RuntimeProperty runtimeProperty, string prefix)
@@ -165,7 +165,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
             }
             else
             {
-                UpdateTaxcodeAccoundingSide();
+                UpdateTaxcodeAccountingSide();
                 return;
             }
             FillStandardTexts();
@@ -216,18 +216,18 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
             DebitItemData = RuntimePropertiesToFinancialDocumentItemData("Runtime_Debit_");
             CreditItemData = RuntimePropertiesToFinancialDocumentItemData("Runtime_Credit_");
             TransactionText = base.Properties[TransactionTextPropertyName].ValueAsString;
-            long valueAsInt = base.Properties[TaxcodePropertyName].ValueAsInt64;
-            if (valueAsInt != 0L)
+            long taxcodeId = base.Properties[TaxcodePropertyName].ValueAsInt64;
+            if (taxcodeId != 0L)
             {
-                long valueAsInt2 = base.Properties[TaxcodeAccountingSidePropertyName].ValueAsInt64;
-                if (valueAsInt2 == Constants.Finance.Dimensions.AccountingSideDebit.Id)
+                long accountingSideId = base.Properties[TaxcodeAccountingSidePropertyName].ValueAsInt64;
+                if (accountingSideId == Constants.Finance.Dimensions.AccountingSideDebit.Id)
                 {
-                    DebitItemData.TaxcodeId = valueAsInt;
+                    DebitItemData.TaxcodeId = taxcodeId;
                     return;
                 }
-                if (valueAsInt2 == Constants.Finance.Dimensions.AccountingSideCredit.Id)
+                if (accountingSideId == Constants.Finance.Dimensions.AccountingSideCredit.Id)
                 {
-                    CreditItemData.TaxcodeId = valueAsInt;
+                    CreditItemData.TaxcodeId = taxcodeId;
                     return;
                 }
                 throw new InvalidOperationException("Tax code accounting side is not selected");
@@ -251,7 +251,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
         /// An empty tax code clears and locks the side. Otherwise the side becomes editable and
         /// mandatory.
         /// </summary>
-        private void UpdateTaxcodeAccoundingSide()
+        private void UpdateTaxcodeAccountingSide()
         {
             BusinessProperty businessProperty = base.Properties[TaxcodeAccountingSidePropertyName];
             if (base.Properties[TaxcodePropertyName].IsEmpty)
@@ -308,12 +308,12 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
         /// </summary>
         private void SaveStandardText()
         {
-            string valueAsString = base.Properties[TransactionTextPropertyName].ValueAsString;
-            if (DebitFinancialAccountId == 0L || CreditFinancialAccountId == 0L || string.IsNullOrEmpty(valueAsString))
+            string transactionText = base.Properties[TransactionTextPropertyName].ValueAsString;
+            if (DebitFinancialAccountId == 0L || CreditFinancialAccountId == 0L || string.IsNullOrEmpty(transactionText))
             {
                 base.ShowInformation<IInteractive>("MissingFieldInformation", "Prime");
             }
-            else if (!ContainerFactory.GetItem<IFinancialDocumentTextService>(null).SaveTextAsync(valueAsString, DebitFinancialAccountId, CreditFinancialAccountId).Result)
+            else if (!ContainerFactory.GetItem<IFinancialDocumentTextService>(null).SaveTextAsync(transactionText, DebitFinancialAccountId, CreditFinancialAccountId).Result)
             {
                 base.ShowInformation<IInteractive>("BookingTextCombinationAlreadyInDB", "Prime");
             }
