@@ -39,7 +39,7 @@ namespace Nortavex.Business.Sales.Rental
                 control.ListAsDropDown = true;
                 // Saved first because replacing the list items can disturb the current value; it
                 // is written back at the end.
-                object obj2 = property.Value;
+                object currentValue = property.Value;
                 ListItems items = new ListItems(false);
                 foreach (Type type in base.Application.BusinessItems().GetTypes())
                 {
@@ -56,7 +56,7 @@ namespace Nortavex.Business.Sales.Rental
                 // Non-strict so a stored name that no longer matches any loaded type still stays
                 // as the value instead of being rejected.
                 property.ListStrict = false;
-                property.Value = obj2;
+                property.Value = currentValue;
             }
         }
     }
