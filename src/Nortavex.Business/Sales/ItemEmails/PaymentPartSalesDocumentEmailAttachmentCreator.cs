@@ -50,18 +50,18 @@ namespace Nortavex.Business.Sales.ItemEmails
                         // Same name with the PDF extension replaced, e.g. "Notice 12.pdf" becomes
                         // "Notice 12QR.pdf"; if the extension constant is not found, the same path
                         // is overwritten.
-                        string str4 = filePath.Replace(PdfFileType, "QR.pdf");
-                        using (ReportEngine engine2 = new ReportEngine(item, paymentPartReportId, false, true))
+                        string paymentPartFilePath = filePath.Replace(PdfFileType, "QR.pdf");
+                        using (ReportEngine paymentPartEngine = new ReportEngine(item, paymentPartReportId, false, true))
                         {
-                            engine2.SaveReportAs(str4, reportSaveType);
+                            paymentPartEngine.SaveReportAs(paymentPartFilePath, reportSaveType);
                         }
-                        documentService.CreateAttachment(dbs, new CreateAttachmentParameters(email.UniqueId, str4));
-                        CreateAttachmentParameters parameters2 = new CreateAttachmentParameters(item.UniqueId, str4)
+                        documentService.CreateAttachment(dbs, new CreateAttachmentParameters(email.UniqueId, paymentPartFilePath));
+                        CreateAttachmentParameters paymentPartParameters = new CreateAttachmentParameters(item.UniqueId, paymentPartFilePath)
                         {
                             DocumentRoleId = Constants.DocumentManagement.Dimensions.DocumentLinkRoleSalesDocumentReport.Id,
                             Version = this.reportAttachmentVersion
                         };
-                        documentService.CreateAttachment(dbs, parameters2);
+                        documentService.CreateAttachment(dbs, paymentPartParameters);
                     }
                 }
             }

@@ -226,15 +226,15 @@ namespace Nortavex.Business.Activities.Generation.Generators
             // Each relation is queued on the script as its own additional relation item.
             for (int i = 0; i < template.Relations.Count; i++)
             {
-                BusinessItem item2 = Portal.CurrentInstance.CreateItem(Nortavex.Business.Constants.Common.Objects.AdditionalRelation.Guid, true);
+                BusinessItem relationItem = Portal.CurrentInstance.CreateItem(Nortavex.Business.Constants.Common.Objects.AdditionalRelation.Guid, true);
                 // A ResolveID lets the script resolve the activity's ID when it runs, because that
                 // ID may not exist yet.
-                item2.Properties["ItemAdditionalRelation_Item_ID"].Value = new OblaTec.BW2Browser.BusinessObjects.ResolveID(bi.UniqueId);
-                item2.Properties["ItemAdditionalRelation_Related_Item_ID"].Value = template.Relations[i].RelatedItemId;
-                item2.Properties["ItemAdditionalRelation_Priority_Dimension_ID"].Value = template.Relations[i].PriorityDimensionId;
-                item2.Properties["ItemAdditionalRelation_Flag_Dimension_ID"].Value = template.Relations[i].FlagDimensionId;
-                item2.Properties["ItemAdditionalRelation_Remarks"].Value = template.Relations[i].Remarks;
-                item2.SaveAndCloseToDBScript(dbs);
+                relationItem.Properties["ItemAdditionalRelation_Item_ID"].Value = new OblaTec.BW2Browser.BusinessObjects.ResolveID(bi.UniqueId);
+                relationItem.Properties["ItemAdditionalRelation_Related_Item_ID"].Value = template.Relations[i].RelatedItemId;
+                relationItem.Properties["ItemAdditionalRelation_Priority_Dimension_ID"].Value = template.Relations[i].PriorityDimensionId;
+                relationItem.Properties["ItemAdditionalRelation_Flag_Dimension_ID"].Value = template.Relations[i].FlagDimensionId;
+                relationItem.Properties["ItemAdditionalRelation_Remarks"].Value = template.Relations[i].Remarks;
+                relationItem.SaveAndCloseToDBScript(dbs);
             }
         }
 
