@@ -35,7 +35,7 @@ namespace Nortavex.Connectivity.DataImport
             // A direct cast, so the resolver passed in must be a ResolverCollection. The account
             // and invoice-to account are registered together and only when no account resolver was
             // configured. Both share one resolver by account number.
-            ResolverCollection resolvers = (ResolverCollection)(object)resolver;
+            ResolverCollection resolvers = (ResolverCollection)resolver;
             if (!resolvers.Contains("/[@SalesDocument_Account_ID]"))
             {
                 KeyFieldTableResolver res = new KeyFieldTableResolver(p, "Account_Number");

@@ -114,7 +114,7 @@ namespace Nortavex.Business.ERP.SalesTargets
             base.OnSyncUIState(reason);
             if (Visible && Host["TGItems"] != null)
             {
-                ((TreeGrid)(object)Host["TGItems"]).ReadOnly = ReadOnly;
+                ((TreeGrid)Host["TGItems"]).ReadOnly = ReadOnly;
             }
         }
         private BusinessProperty GetMonthAmountProperty(int monthOfYear)

@@ -32,9 +32,9 @@ namespace Nortavex.Business.Activities.Generation.Templates
 
             // Now set the email related fields.
             this.Pictures = new Dictionary<string, byte[]>();
-            // The item is cast through object to the library's e-mail template type to read its
+            // The item is cast to the library's e-mail template type to read its
             // pictures. Each entry is copied into a new dictionary owned by this template.
-            foreach (KeyValuePair<string, byte[]> pair in ((OblaTec.BusinessSuite.Activities.EmailTemplate)(object)bi).Pictures)
+            foreach (KeyValuePair<string, byte[]> pair in ((OblaTec.BusinessSuite.Activities.EmailTemplate)bi).Pictures)
             {
                 this.Pictures.Add(pair.Key, pair.Value);
             }

@@ -56,7 +56,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
             dtRows.ToList().ForEach(x =>
             {
                 var id = Convert.ToInt32(x["Company_ID"]);
-                var name = ((object)x["Company_Name"]).ToString();
+                var name = x["Company_Name"].ToString();
                 // Add throws if a Company_ID repeats, so the query must return each company once.
                 retDic.Add(id, new EntityInfo { Id = id, Name = name });
             });

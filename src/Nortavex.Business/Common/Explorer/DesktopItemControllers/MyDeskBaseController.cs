@@ -29,7 +29,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
             var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Normal);
             try
             {
-                ((OblaTec.BusinessSuite.Activities.ActivityBase)(object)item).MarkComplete();
+                ((OblaTec.BusinessSuite.Activities.ActivityBase)item).MarkComplete();
                 item.SaveAndClose();
             }
             finally
@@ -48,7 +48,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
             var item = BusinessItem.OpenItem(deskItem.ItemId.Id, deskItem.ItemId.Boid, BusinessItem.OpenStyle.Normal);
             try
             {
-                ((object)item as IReminderActivityItem).Snooze(15);
+                (item as IReminderActivityItem).Snooze(15);
                 item.SaveAndClose();
             }
             finally

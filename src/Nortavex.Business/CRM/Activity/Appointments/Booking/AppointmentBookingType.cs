@@ -76,10 +76,10 @@ namespace Nortavex.Business.CRM.Activity.Appointments.Booking
         {
             Properties["AppointmentBookingType_Personnel_ReminderMinutesBeforeStart"]
                 .SetReadOnlyAndResetValue(!Properties["AppointmentBookingType_Personnel_ReminderActive"].ValueAsBoolean,
-                (object)0);
+                0);
             Properties["AppointmentBookingType_Customer_ReminderMinutesBeforeStart"]
                 .SetReadOnlyAndResetValue(!Properties["AppointmentBookingType_Customer_ReminderActive"].ValueAsBoolean,
-                (object)0);
+                0);
         }
 
         /// <summary>
@@ -91,7 +91,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments.Booking
             foreach (var properties in PrePostProcessingProperties)
             {
                 Properties[properties.Item2].SetReadOnlyAndResetValue(Properties[properties.Item1].IsEmpty,
-                    (object)0L);
+                    0L);
             }
         }
     }
