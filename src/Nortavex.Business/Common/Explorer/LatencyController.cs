@@ -91,7 +91,7 @@ namespace Nortavex.Business.Common.Explorer
                 info = new StatusBarItemInfo
                 {
                     Text = builder.ToString(),
-                    Image = (Image)portal.Images.GetImage(buttonImage, new Size(16, 16), ImageCache.MatchingRule.BestMatch),
+                    Image = portal.Images.GetImage(buttonImage, new Size(16, 16), ImageCache.MatchingRule.BestMatch),
                     Hint = tooltip
                 };
 

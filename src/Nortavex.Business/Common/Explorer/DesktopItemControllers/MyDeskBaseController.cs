@@ -84,7 +84,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
                     new CaptionInfo
                     {
                         Image = BusinessItem.Portal.Images.GetImage("ClbAppointmentsDay",
-                                new Size(16, 16)) as Image,
+                                new Size(16, 16)),
                         Text = BusinessItem.Portal.Translation.GetTranslationText("Today")
                     }
                 },
@@ -93,7 +93,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
                     new CaptionInfo
                     {
                         Image = BusinessItem.Portal.Images.GetImage("ClbAppointmentsWeek",
-                                new Size(16, 16)) as Image,
+                                new Size(16, 16)),
                         Text = BusinessItem.Portal.Translation.GetTranslationText("ThisWeek")
                     }
                 },
@@ -102,7 +102,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
                     new CaptionInfo
                     {
                         Image = BusinessItem.Portal.Images.GetImage("ClbAppointmentNextWeek",
-                                new Size(16, 16)) as Image,
+                                new Size(16, 16)),
                         Text = BusinessItem.Portal.Translation.GetTranslationText("NextWeek")
                     }
                 },
@@ -111,7 +111,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers
                     new CaptionInfo
                     {
                         Image = BusinessItem.Portal.Images.GetImage("ClbAppointmentsAll",
-                                new Size(16, 16)) as Image,
+                                new Size(16, 16)),
                         Text = BusinessItem.Portal.Translation.GetTranslationText("LaterNextWeek")
                     }
                 }

@@ -53,7 +53,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Finances
 
         protected override DesktopItemInfo GetDesktopItem(NavigationItemInfo navigationItem)
         {
-            (desktopItem as IDesktopItem<OverdueReceivablesPaymentsViewInfo>).Init(GetInfo());
+            desktopItem.Init(GetInfo());
             return new DesktopItemInfo(desktopItem, navigationItem)
             {
                 Text = BusinessItem.Portal.Translation.GetTranslationText("Widgets.Finance.OverdueReceivablesPaymentsCaption"),

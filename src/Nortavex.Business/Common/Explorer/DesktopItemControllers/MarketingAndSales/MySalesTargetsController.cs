@@ -182,7 +182,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                 new CaptionInfo
                 {
                     Text = string.Empty,
-                    Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch)
+                    Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch)
                 };
 
             viewInfo.TargetsLabelColDataFunc = c =>
@@ -223,7 +223,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
                 return string.Format(item.PersentagesValue.ToString("G", System.Globalization.CultureInfo.CurrentCulture) + "%", Array.Empty<object>());
             };
 
-            viewInfo.FilterIcon = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch);
+            viewInfo.FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch);
 
             viewInfo.ColCaptionFont = new System.Drawing.Font(BusinessItem.Application.CurrentStyle.FontName, 24f, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point);
             viewInfo.ValueColumnsPaddings = new System.Windows.Forms.Padding(0, 0, 0, 10);
@@ -253,10 +253,10 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.MarketingAndS
         {
             return new Dictionary<SalesTagetDateRangeWidgetFilter, CaptionInfo>()
             {
-                { SalesTagetDateRangeWidgetFilter.ThisMonth,        new CaptionInfo() { Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("ClbAppointmentsDay", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Translation.GetTranslationText("SalesTagetDateRangeWidgetFilter.ThisMonth") } },
-                { SalesTagetDateRangeWidgetFilter.NextMonth,        new CaptionInfo() { Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("ClbAppointmentsWeek", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Translation.GetTranslationText("SalesTagetDateRangeWidgetFilter.NextMonth") } },
-                { SalesTagetDateRangeWidgetFilter.YearToDate,       new CaptionInfo() { Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("ClbAppointmentNextWeek", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Translation.GetTranslationText("YearToDate") } },
-                { SalesTagetDateRangeWidgetFilter.Year,             new CaptionInfo() { Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("ClbAppointmentsAll", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Translation.GetTranslationText("Year") } }
+                { SalesTagetDateRangeWidgetFilter.ThisMonth,        new CaptionInfo() { Image = BusinessItem.Portal.Images.GetImage("ClbAppointmentsDay", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Translation.GetTranslationText("SalesTagetDateRangeWidgetFilter.ThisMonth") } },
+                { SalesTagetDateRangeWidgetFilter.NextMonth,        new CaptionInfo() { Image = BusinessItem.Portal.Images.GetImage("ClbAppointmentsWeek", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Translation.GetTranslationText("SalesTagetDateRangeWidgetFilter.NextMonth") } },
+                { SalesTagetDateRangeWidgetFilter.YearToDate,       new CaptionInfo() { Image = BusinessItem.Portal.Images.GetImage("ClbAppointmentNextWeek", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Translation.GetTranslationText("YearToDate") } },
+                { SalesTagetDateRangeWidgetFilter.Year,             new CaptionInfo() { Image = BusinessItem.Portal.Images.GetImage("ClbAppointmentsAll", new System.Drawing.Size(16, 16), ImageCache.MatchingRule.BestMatch), Text = BusinessItem.Portal.Translation.GetTranslationText("Year") } }
             };
         }
 

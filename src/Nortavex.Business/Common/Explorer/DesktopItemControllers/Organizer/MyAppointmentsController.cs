@@ -94,20 +94,20 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
                 ItemActions = new Dictionary<CaptionInfo, Func<IInteractive, MyAppointmentsItemInfo, Task>>
                 {
                     { new CaptionInfo(){Text = remindInTime,
-                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("AdmReminder", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
+                        Image = BusinessItem.Portal.Images.GetImage("AdmReminder", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
                                 RemindItem },
                     { new CaptionInfo(){Text = BusinessItem.Portal.Translation.GetTranslationText("MarkAsComplete"),
-                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
+                        Image = BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
                                 FinishItem }
                 },
                 CreateCallAction = CreateItem,
                 CreateCallCaption = new CaptionInfo
                 {
                     Text = string.Empty,
-                    Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetAddItem", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)
+                    Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)
                 },
-                FilterIcon = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetFilter", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact),
-                ContextButtonImage = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("MenuMoreV", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact),
+                FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact),
+                ContextButtonImage = BusinessItem.Portal.Images.GetImage("MenuMoreV", new Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact),
                 AbsenceBOID = Business.Constants.Organization.Objects.Absence.Id,
                 GetWidgetSettingsFunc = () => this.GetWidgetSettings<MyAppointmentsSettingsInfo>(WidgetSettingsKey),
                 SaveWidgetSettingsAction = (settObj) => this.SaveWidgetSettings(settObj, WidgetSettingsKey)

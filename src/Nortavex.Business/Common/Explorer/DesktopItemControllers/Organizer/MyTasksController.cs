@@ -54,7 +54,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
 
         protected override DesktopItemInfo GetDesktopItem(NavigationItemInfo navigationItem)
         {
-            (desktopItem as IDesktopItem<MyTasksViewInfo>).Init(GetInfo());
+            desktopItem.Init(GetInfo());
 
             return new DesktopItemInfo(desktopItem, navigationItem)
             {

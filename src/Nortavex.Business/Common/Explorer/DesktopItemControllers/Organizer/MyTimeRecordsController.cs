@@ -110,19 +110,19 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Organizer
                 ItemActions = new Dictionary<CaptionInfo, Func<IInteractive, MyTimeRecordsItemInfo, Task>>
                 {
                     { new CaptionInfo(){Text = BusinessItem.Portal.Translation.GetTranslationText("RemindIn15Minutes"),
-                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
+                        Image = BusinessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
                                 RemindItem },
                     { new CaptionInfo(){Text = BusinessItem.Portal.Translation.GetTranslationText("MarkAsComplete"),
-                        Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
+                        Image = BusinessItem.Portal.Images.GetImage("WidgetStatusCompleted", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)},
                                 FinishItem }
                 },
                 CreateCallAction = CreateItem,
                 CreateCallCaption = new CaptionInfo
                 {
                     Text = string.Empty,
-                    Image = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)
+                    Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact)
                 },
-                FilterIcon = (System.Drawing.Image)BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact),
+                FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16), OblaTec.BW2Browser.ImageCache.MatchingRule.Exact),
                 DoneStyle = new StyleInfo(skin),
                 ScheduledStyle = new StyleInfo(skin),
                 PausedStyle = new StyleInfo(skin),

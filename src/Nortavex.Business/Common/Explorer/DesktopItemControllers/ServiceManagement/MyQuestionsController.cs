@@ -69,7 +69,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.ServiceManage
                     QuestionsWidgetFilter.NoAnswers,
                     new CaptionInfo
                     {
-                        Image = BusinessItem.Portal.Images.GetImage("ClbCalendarDayOne",new System.Drawing.Size(16, 16)) as System.Drawing.Image,
+                        Image = BusinessItem.Portal.Images.GetImage("ClbCalendarDayOne",new System.Drawing.Size(16, 16)),
                         Text = BusinessItem.Portal.Translation.GetTranslationText("QuestionsWidgetFilter.NoAnswers")
                     }
                 },
@@ -77,18 +77,18 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.ServiceManage
                     QuestionsWidgetFilter.All,
                     new CaptionInfo
                     {
-                        Image = BusinessItem.Portal.Images.GetImage("ClbCalendarDayWeek",new System.Drawing.Size(16, 16)) as System.Drawing.Image,
+                        Image = BusinessItem.Portal.Images.GetImage("ClbCalendarDayWeek",new System.Drawing.Size(16, 16)),
                         Text = BusinessItem.Portal.Translation.GetTranslationText("QuestionsWidgetFilter.All")
                     }
                 }
             };
-            info.FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16)) as System.Drawing.Image;
+            info.FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16));
             info.OpenItemAction = OpenItem;
             info.CreateQuestionAction = CreateItem;
             info.CreateQuestionCaption = new CaptionInfo
             {
                 Text = string.Empty,
-                Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16)) as System.Drawing.Image,
+                Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16)),
             };
             // Once the business item is closed, an empty summary is returned rather than reaching
             // Portal resources.

@@ -55,7 +55,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.ServiceManage
                 // Add throws if the provider returns a duplicate id.
                 filters.Add(activeMessageState, new CaptionInfo
                 {
-                    Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(activeMessageState), new System.Drawing.Size(16, 16)) as System.Drawing.Image,
+                    Image = BusinessItem.Portal.Images.GetImage(BusinessItem.Portal.Cache.GetItemTextPictureName(activeMessageState), new System.Drawing.Size(16, 16)),
                     Text = BusinessItem.Portal.Cache.GetItemTextMedium(activeMessageState)
                 });
             }
@@ -67,13 +67,13 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.ServiceManage
             info.BusinessItem = BusinessItem;
             info.GetItemsFunc = GetItems;
             info.FilterStatusCaptions = GetServiceOrderStatusFilters();
-            info.FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16)) as System.Drawing.Image;
+            info.FilterIcon = BusinessItem.Portal.Images.GetImage("WidgetFilter", new System.Drawing.Size(16, 16));
             info.OpenItemAction = OpenItem;
             info.CreateServiceOrdersAction = CreateItem;
             info.CreateServiceOrdersCaption = new CaptionInfo
             {
                 Text = string.Empty,
-                Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16)) as System.Drawing.Image,
+                Image = BusinessItem.Portal.Images.GetImage("WidgetAddItem", new System.Drawing.Size(16, 16)),
             };
             info.ColLinkFont = new System.Drawing.Font(BusinessItem.Application.CurrentStyle.FontName, BusinessItem.Application.CurrentStyle.FontSize, System.Drawing.FontStyle.Underline, System.Drawing.GraphicsUnit.Point);
             info.DateColCaption = BusinessItem.Portal.Translation.GetTranslationText("Widgets.ServiceManagement.MyServiceOrders.Grid_DateColCaption");

@@ -39,17 +39,17 @@ internal class AlertsNotificationItemController : IAlertsNotificationItemControl
 			Text = businessItem.Portal.Translation.GetTranslationText("AlertsNotificationViewInfo.Text"),
 			GetNotificationViewItemsFunc = GetNotificationViewItems,
 			OpenItemAction = OpenItem,
-			ContextButtonImage = (Image)businessItem.Portal.Images.GetImage("MenuMoreV", new System.Drawing.Size(16, 16)),
+			ContextButtonImage = businessItem.Portal.Images.GetImage("MenuMoreV", new System.Drawing.Size(16, 16)),
 			ItemShowDetailActionInfo = new ItemActionInfo<NotificationViewItem>
 			{
 				Text = businessItem.Portal.Translation.GetTranslationText("ShowDetails"),
-				Image = (Image)businessItem.Portal.Images.GetImage("edit", new System.Drawing.Size(16, 16)),
+				Image = businessItem.Portal.Images.GetImage("edit", new System.Drawing.Size(16, 16)),
 				Action = OpenItemDetails
 			},
 			ItemCloseActionInfo = new ItemActionInfo<NotificationViewItem>
 			{
 				Text = businessItem.Portal.Translation.GetTranslationText("Close"),
-				Image = (Image)businessItem.Portal.Images.GetImage("GenClose", new System.Drawing.Size(16, 16)),
+				Image = businessItem.Portal.Images.GetImage("GenClose", new System.Drawing.Size(16, 16)),
 				Action = Close
 			},
 			EditSwitchText = businessItem.Portal.Translation.GetTranslationText("Edit"),

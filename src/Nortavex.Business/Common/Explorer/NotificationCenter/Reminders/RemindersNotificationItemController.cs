@@ -41,39 +41,39 @@ internal class RemindersNotificationItemController : IRemindersNotificationItemC
 		var viewInfo = new RemindersNotificationViewInfo()
 		{
 			Text = businessItem.Portal.Translation.GetTranslationText("RemindersNotificationViewInfo.Text"),
-			ContextButtonImage = (Image)businessItem.Portal.Images.GetImage("MenuMoreV", new System.Drawing.Size(16, 16)),
+			ContextButtonImage = businessItem.Portal.Images.GetImage("MenuMoreV", new System.Drawing.Size(16, 16)),
 			ItemActions = new List<ItemActionInfo<NotificationViewItem>>
 			{
 				new ItemActionInfo<NotificationViewItem>
 				{
 					Text = businessItem.Portal.Translation.GetTranslationText("RemindIn5Minutes"),
-					Image = (Image)businessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16)),
+					Image = businessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16)),
 					Action = async (interactive, item) => { await PostponeItem(interactive, item, 5); }
 				},
 				new ItemActionInfo<NotificationViewItem>
 				{
 					Text = businessItem.Portal.Translation.GetTranslationText("RemindIn15Minutes"),
-					Image = (Image)businessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16)),
+					Image = businessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16)),
 					Action = async (interactive, item) => { await PostponeItem(interactive, item, 15); }
 				},
 				new ItemActionInfo<NotificationViewItem>
 				{
 					Text = businessItem.Portal.Translation.GetTranslationText("RemindIn30Minutes"),
-					Image = (Image)businessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16)),
+					Image = businessItem.Portal.Images.GetImage("AdmReminder", new System.Drawing.Size(16, 16)),
 					Action = async (interactive, item) => { await PostponeItem(interactive, item, 30); }
 				},
 
 				new ItemActionInfo<NotificationViewItem>
 				{
 					Text = businessItem.Portal.Translation.GetTranslationText("Dismiss"),
-					Image = (Image)businessItem.Portal.Images.GetImage("GenOnOffButton", new System.Drawing.Size(16, 16)),
+					Image = businessItem.Portal.Images.GetImage("GenOnOffButton", new System.Drawing.Size(16, 16)),
 					Action = Dismiss
 				},
 
 				new ItemActionInfo<NotificationViewItem>
 				{
 					Text = businessItem.Portal.Translation.GetTranslationText("MarkAsComplete"),
-					Image = (Image)businessItem.Portal.Images.GetImage("flag-complete", new System.Drawing.Size(16, 16)),
+					Image = businessItem.Portal.Images.GetImage("flag-complete", new System.Drawing.Size(16, 16)),
 					Action = Complete
 				},
 			},

@@ -61,32 +61,32 @@ namespace Nortavex.Business.Common.Explorer.NotificationCenter.UserNotifications
                 Text = _businessItem.Portal.Translation.GetTranslationText($"{typeof(UserNotificationsNotificationViewInfo).Name}.Text"),
                 GetNotificationViewItemsFunc = GetNotificationViewItems,
                 OpenItemAction = OpenItem,
-                ContextButtonImage = (System.Drawing.Image)_businessItem.Portal.Images.GetImage("MenuMoreV", new System.Drawing.Size(16, 16)),
+                ContextButtonImage = _businessItem.Portal.Images.GetImage("MenuMoreV", new System.Drawing.Size(16, 16)),
                 ItemActions = new List<ItemActionInfo<NotificationViewItem>>
                 {
                     new ItemActionInfo<NotificationViewItem>
                     {
                         // Actions are listed in display order in the item's context menu.
                         Text = _businessItem.Portal.Translation.GetTranslationText("ShowDetails"),
-                        Image = (System.Drawing.Image)_businessItem.Portal.Images.GetImage("edit", new System.Drawing.Size(16, 16)),
+                        Image = _businessItem.Portal.Images.GetImage("edit", new System.Drawing.Size(16, 16)),
                         Action = OpenItemDetails
                     },
                     new ItemActionInfo<NotificationViewItem>
                     {
                         Text = _businessItem.Portal.Translation.GetTranslationText("CopyObjectLinkToEmail"),
-                        Image = (System.Drawing.Image)_businessItem.Portal.Images.GetImage("GenLinkSend", new System.Drawing.Size(16, 16)),
+                        Image = _businessItem.Portal.Images.GetImage("GenLinkSend", new System.Drawing.Size(16, 16)),
                         Action = Send
                     },
                     new ItemActionInfo<NotificationViewItem>
                     {
                         Text = _businessItem.Portal.Translation.GetTranslationText("Unsubscribe"),
-                        Image = (System.Drawing.Image)_businessItem.Portal.Images.GetImage("undocheckout", new System.Drawing.Size(16, 16)),
+                        Image = _businessItem.Portal.Images.GetImage("undocheckout", new System.Drawing.Size(16, 16)),
                         Action = Unsubscribe
                     },
                     new ItemActionInfo<NotificationViewItem>
                     {
                         Text = _businessItem.Portal.Translation.GetTranslationText("Close"),
-                        Image = (System.Drawing.Image)_businessItem.Portal.Images.GetImage("GenClose", new System.Drawing.Size(16, 16)),
+                        Image = _businessItem.Portal.Images.GetImage("GenClose", new System.Drawing.Size(16, 16)),
                         Action = Close
                     }
                 },
