@@ -161,7 +161,7 @@ namespace Nortavex.Business.EmailRules
             // with no item text.
             action.Values = projectId == 0 ? null : new object[] { projectId };
 
-            info.Name = "Assign the project: " + (((object[])action.Values).IsEmpty() ? string.Empty : this.portal.Cache.GetItemTextMedium(((object[])action.Values).Cast<long>().First()));
+            info.Name = "Assign the project: " + (action.Values.IsEmpty() ? string.Empty : this.portal.Cache.GetItemTextMedium(action.Values.Cast<long>().First()));
         }
 
         private void ConvertAssignEmployee(ITableRow item, RuleInfo info)
@@ -172,7 +172,7 @@ namespace Nortavex.Business.EmailRules
             var employeeId = Convert.ToInt64(item[FieldNameForEmployeeId]);
             action.Values = employeeId == 0 ? null : new object[] { employeeId };
 
-            info.Name = "Assign the employee: " + (((object[])action.Values).IsEmpty() ? string.Empty : this.portal.Cache.GetItemTextMedium(((object[])action.Values).Cast<long>().First()));
+            info.Name = "Assign the employee: " + (action.Values.IsEmpty() ? string.Empty : this.portal.Cache.GetItemTextMedium(action.Values.Cast<long>().First()));
         }
 
         private void ConvertAssignTeam(ITableRow item, RuleInfo info)
@@ -183,7 +183,7 @@ namespace Nortavex.Business.EmailRules
             var teamId = Convert.ToInt64(item[FieldNameForTeemId]);
             action.Values = teamId == 0 ? null : new object[] { teamId };
 
-            info.Name = "Assign the team: " + (((object[])action.Values).IsEmpty() ? string.Empty : this.portal.Cache.GetItemTextMedium(((object[])action.Values).Cast<long>().First()));
+            info.Name = "Assign the team: " + (action.Values.IsEmpty() ? string.Empty : this.portal.Cache.GetItemTextMedium(action.Values.Cast<long>().First()));
         }
 
         private void ConvertAssignFlag(ITableRow item, RuleInfo info)
@@ -194,7 +194,7 @@ namespace Nortavex.Business.EmailRules
             var itemId = Convert.ToInt64(item[FieldNameForFlag]);
             action.Values = itemId == 0 ? null : new object[] { itemId };
 
-            info.Name = "Assign the flag: " + (((object[])action.Values).IsEmpty() ? string.Empty : this.portal.Cache.GetItemTextMedium(((object[])action.Values).Cast<long>().First()));
+            info.Name = "Assign the flag: " + (action.Values.IsEmpty() ? string.Empty : this.portal.Cache.GetItemTextMedium(action.Values.Cast<long>().First()));
         }
 
         private void ConvertAssignIdentifiers(ITableRow item, RuleInfo info)

@@ -47,13 +47,13 @@ namespace Nortavex.Business.PortalAdministration
             var todayMinus60Days = today.AddDays(-60);
             // The period filters are built once per GetView call and keyed by mode; a second call
             // on the same instance would throw on Add because the keys already exist.
-            concurentUsersPeriodFilterDic.Add(PeriodMode.TwentyFourHours, " ServerStatistic_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(yesterday, DateFormat.LongDate) + " and ServerStatistic_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(now, DateFormat.LongDate));
+            concurentUsersPeriodFilterDic.Add(PeriodMode.TwentyFourHours, " ServerStatistic_Date >= " + Portal.DBHelper.GetTimeStamp(yesterday, DateFormat.LongDate) + " and ServerStatistic_Date <= " + Portal.DBHelper.GetTimeStamp(now, DateFormat.LongDate));
             // The sixty-day window uses date-only timestamps from today, so today's rows later
             // than midnight fall outside the upper bound.
-            concurentUsersPeriodFilterDic.Add(PeriodMode.SixtyDays, " ServerStatistic_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(todayMinus60Days, DateFormat.ShortDate) + " and ServerStatistic_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(today, DateFormat.ShortDate));
+            concurentUsersPeriodFilterDic.Add(PeriodMode.SixtyDays, " ServerStatistic_Date >= " + Portal.DBHelper.GetTimeStamp(todayMinus60Days, DateFormat.ShortDate) + " and ServerStatistic_Date <= " + Portal.DBHelper.GetTimeStamp(today, DateFormat.ShortDate));
 
-            latencyPeriodFilterDic.Add(PeriodMode.TwentyFourHours, " ConnectionLatency_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(yesterday, DateFormat.LongDate) + " and ConnectionLatency_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(now, DateFormat.LongDate));
-            latencyPeriodFilterDic.Add(PeriodMode.SixtyDays, " ConnectionLatency_Date >= " + (Portal as Portal).DBHelper.GetTimeStamp(todayMinus60Days, DateFormat.ShortDate) + " and ConnectionLatency_Date <= " + (Portal as Portal).DBHelper.GetTimeStamp(today, DateFormat.ShortDate));
+            latencyPeriodFilterDic.Add(PeriodMode.TwentyFourHours, " ConnectionLatency_Date >= " + Portal.DBHelper.GetTimeStamp(yesterday, DateFormat.LongDate) + " and ConnectionLatency_Date <= " + Portal.DBHelper.GetTimeStamp(now, DateFormat.LongDate));
+            latencyPeriodFilterDic.Add(PeriodMode.SixtyDays, " ConnectionLatency_Date >= " + Portal.DBHelper.GetTimeStamp(todayMinus60Days, DateFormat.ShortDate) + " and ConnectionLatency_Date <= " + Portal.DBHelper.GetTimeStamp(today, DateFormat.ShortDate));
 
             widget.Init(new StatisticsViewInfo
             {

@@ -27,15 +27,15 @@ namespace Nortavex.Business.Preview
 
 		#region IControlDataProvider Members
 
-		public OblaTec.BW2Browser.Portal Portal => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).Portal;
-		public OblaTec.BW2Browser.Forms.FormHost Host => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).Host;
-		public OblaTec.BW2Browser.IUserSetting UserSettings => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).UserSettings;
+		public OblaTec.BW2Browser.Portal Portal => dataProvider.Portal;
+		public OblaTec.BW2Browser.Forms.FormHost Host => dataProvider.Host;
+		public OblaTec.BW2Browser.IUserSetting UserSettings => dataProvider.UserSettings;
 
-		public OblaTec.BW2Browser.Tools.Menus Menus => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).Menus;
+		public OblaTec.BW2Browser.Tools.Menus Menus => dataProvider.Menus;
 		public OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo ActionCallerInfo
 		{
-			get => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).ActionCallerInfo;
-			set => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).ActionCallerInfo = value;
+			get => dataProvider.ActionCallerInfo;
+			set => dataProvider.ActionCallerInfo = value;
 		}
 
 		private Nortavex.ObjectModel.ItemUniqueId selectedItem = Nortavex.ObjectModel.ItemUniqueId.Empty;
@@ -55,11 +55,11 @@ namespace Nortavex.Business.Preview
 		/// forwarded.
 		/// </summary>
 		public long BOID => SelectedItem.Boid;
-		public bool IsClosed => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).IsClosed;
+		public bool IsClosed => dataProvider.IsClosed;
 
-		public bool Enabled => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).Enabled;
-		public bool ReadOnly => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).ReadOnly;
-		public bool IsNew => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).IsNew;
+		public bool Enabled => dataProvider.Enabled;
+		public bool ReadOnly => dataProvider.ReadOnly;
+		public bool IsNew => dataProvider.IsNew;
 
 		public OblaTec.BW2Browser.Forms.Style CurrentStyle => throw new NotSupportedException();
 
@@ -68,7 +68,7 @@ namespace Nortavex.Business.Preview
 
 		public string PictureKey => throw new NotSupportedException();
 
-		public long ID => ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).ID;
+		public long ID => dataProvider.ID;
 
 		public Nortavex.ObjectModel.ItemUniqueId UniqueId => throw new NotSupportedException();
 
@@ -189,19 +189,19 @@ namespace Nortavex.Business.Preview
 
 		public string ReplaceSQL(string s1, bool SQLConform = false, System.Collections.IDictionary FirstPlaceReplacements = null, bool UnresolvedAsException = false)
 		{
-			return ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).ReplaceSQL(s1, SQLConform, FirstPlaceReplacements, UnresolvedAsException);
+			return dataProvider.ReplaceSQL(s1, SQLConform, FirstPlaceReplacements, UnresolvedAsException);
 		}
 
 		public object[] GetSQLValues(params string[] Statements)
 		{
-			return ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).GetSQLValues(Statements);
+			return dataProvider.GetSQLValues(Statements);
 		}
 		#endregion
 
 		#region IControlDataProvider Stub
 		public bool ProvidesItemData(long id)
 		{
-			return ((OblaTec.BW2Browser.IControlDataProvider)dataProvider).ProvidesItemData(id);
+			return dataProvider.ProvidesItemData(id);
 		}
 
 		public void ShowForm(bool restHidden)

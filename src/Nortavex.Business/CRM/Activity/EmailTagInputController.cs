@@ -27,11 +27,11 @@ namespace Nortavex.Business.CRM.Activity
 		/// </summary>
 		private static readonly Dictionary<EmailTagInputSupportedItemTypes, string> supportedItemTypeBrowseGuids = new Dictionary<EmailTagInputSupportedItemTypes, string>
 		{
-			{ EmailTagInputSupportedItemTypes.Employee, ((Constants.Info)Constants.Organization.Groups.Employees).Guid },
-			{ EmailTagInputSupportedItemTypes.Contact, ((Constants.Info)Constants.Accounts.Groups.Contacts).Guid },
-			{ EmailTagInputSupportedItemTypes.Account, ((Constants.Info)Constants.Accounts.Groups.Accounts).Guid },
+			{ EmailTagInputSupportedItemTypes.Employee, Constants.Organization.Groups.Employees.Guid },
+			{ EmailTagInputSupportedItemTypes.Contact, Constants.Accounts.Groups.Contacts.Guid },
+			{ EmailTagInputSupportedItemTypes.Account, Constants.Accounts.Groups.Accounts.Guid },
 			{ EmailTagInputSupportedItemTypes.PrivateContact, Constants.Accounts.Objects.PrivateContact.Guid },
-			{ EmailTagInputSupportedItemTypes.Team, ((Constants.Info)Constants.Organization.Groups.Teams).Guid },
+			{ EmailTagInputSupportedItemTypes.Team, Constants.Organization.Groups.Teams.Guid },
 		};
 
 
@@ -115,15 +115,15 @@ namespace Nortavex.Business.CRM.Activity
 			// supported item types; any other yields no filter.
 			long groupId = portal.GetItemIDbyGUID(browseGuid);
 
-			if (groupId == ((Constants.Info)Constants.Organization.Groups.Employees).Id)
+			if (groupId == Constants.Organization.Groups.Employees.Id)
 			{
 				return $"EXISTS (SELECT EmailAccount_Email FROM terpEmailAccounts WHERE EmailAccount_ID = Personnel_Default_EmailAccount_ID AND EmailAccount_Active = 1)";
 			}
-			else if (groupId == ((Constants.Info)Constants.Accounts.Groups.Contacts).Id)
+			else if (groupId == Constants.Accounts.Groups.Contacts.Id)
 			{
 				return "(AccountContact_Email1 <> '' OR AccountContact_Email2 <> '' OR AccountContact_Email3 <> '' OR AccountContact_Email4 <> '' OR AccountContact_Email5 <> '' OR AccountContact_Email6 <> '')";
 			}
-			else if (groupId == ((Constants.Info)Constants.Accounts.Groups.Accounts).Id)
+			else if (groupId == Constants.Accounts.Groups.Accounts.Id)
 			{
 				return "(Account_Email1 <> '' OR Account_Email2 <> '' OR Account_Email3 <> '' OR Account_Email4 <> '')";
 			}
@@ -131,7 +131,7 @@ namespace Nortavex.Business.CRM.Activity
 			{
 				return "(PersonnelContact_Email1 <> '' OR PersonnelContact_Email2 <> '' OR PersonnelContact_Email3 <> '' OR PersonnelContact_Email4 <> '' OR PersonnelContact_Company_Email1 <> '' OR PersonnelContact_Company_Email2 <> '')";
 			}
-			else if (groupId == ((Constants.Info)Constants.Organization.Groups.Teams).Id)
+			else if (groupId == Constants.Organization.Groups.Teams.Id)
 			{
 				return $"EXISTS (SELECT EmailAccount_Email FROM terpEmailAccounts WHERE EmailAccount_Item_ID = Team_ID AND EmailAccount_Active = 1)";
 			}

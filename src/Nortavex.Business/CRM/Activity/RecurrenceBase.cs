@@ -189,12 +189,12 @@ namespace Nortavex.Business.CRM.Activity
 					{
 						Properties[DayPropertyName].Value = ((YearlyRecurrence) value).Day;
 						Properties[MonthDimensionPropertyName].Value =
-							RecurrenceFactory.ConverMonthToGuid(((YearlyRecurrenceBase) (YearlyRecurrence) value).Month);
+							RecurrenceFactory.ConverMonthToGuid(((YearlyRecurrence)value).Month);
 					}
 					else if (value is RelativeYearlyRecurrence)
 					{
 						Properties[MonthDimensionPropertyName].Value =
-							RecurrenceFactory.ConverMonthToGuid(((YearlyRecurrenceBase) (RelativeYearlyRecurrence) value).Month);
+							RecurrenceFactory.ConverMonthToGuid(((RelativeYearlyRecurrence)value).Month);
 						Properties[DayDimensionPropertyName].Value =
 							RecurrenceFactory.ConverDayChoiceToGuid(((RelativeYearlyRecurrence) value).DayChoice);
 						Properties[WeekDayDimensionPropertyName].Value =

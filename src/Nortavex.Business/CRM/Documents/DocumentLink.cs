@@ -184,7 +184,7 @@ WHERE DocumentLink_ID = {itemId}";
             {
                 // An unresolved item is addressed by its resolver string, which is substituted
                 // when the script runs.
-                Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, ((IResolver)(documentItemId as IResolveID)).ToResolverString(), string.Empty, long.MaxValue, long.MaxValue, string.Empty, string.Empty);
+                Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, (documentItemId as IResolveID).ToResolverString(), string.Empty, long.MaxValue, long.MaxValue, string.Empty, string.Empty);
             }
             else
             {
@@ -271,7 +271,7 @@ WHERE DocumentLink_ID = {itemId}";
 
             if (itemId is IResolveID)
             {
-                itemId = ((IResolver)(itemId as IResolveID)).ToResolverString();
+                itemId = (itemId as IResolveID).ToResolverString();
             }
 
             // Counts only attachment links to non-inline documents, so inline documents never

@@ -96,7 +96,7 @@ FROM terpCases";
                 hostControl = Host.GetControls().OfType<AnyWindowsFilterableControl>().First();
 
                 //Create ResoruceDisposition view
-                View = (IServiceOrderDispositionView) ContainerFactory.GetItem<IServiceOrderDispositionView>();
+                View = ContainerFactory.GetItem<IServiceOrderDispositionView>();
 
                 //Init view
                 var config = new ResourceDispositionConfig<ServiceOrderInfo>

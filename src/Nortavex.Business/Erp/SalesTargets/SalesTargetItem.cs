@@ -160,7 +160,7 @@ namespace Nortavex.Business.ERP.SalesTargets
                         "    INNER JOIN terpSalesTargetsItems sti ON sti.SalesTargetItem_ID = SalesTargetItemProduct_SalesTargetItem_ID\r\n" +
                         "    INNER JOIN terpSalesTargetsItems sti2 ON sti.SalesTargetItem_SalesTarget_ID = sti2.SalesTargetItem_SalesTarget_ID\r\n" +
                         "    WHERE sti2.SalesTargetItem_ID = " + ID + ")";
-            var items = BrowseMultiSelect(((Constants.Info)Constants.Products.Groups.ProductVariants).Guid, sql, "", ref button);
+            var items = BrowseMultiSelect(Constants.Products.Groups.ProductVariants.Guid, sql, "", ref button);
             // Nothing is created when the dialog returns No or when no variant is selected.
             if (button != MessageBoxButton.No && items.Any())
             {

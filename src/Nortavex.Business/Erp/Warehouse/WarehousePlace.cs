@@ -106,7 +106,7 @@ OR NOT SalesDocument_Edit_Status_Dimension_ID IN ({string.Join(", ", this.allowe
 OR NOT PurchaseDocument_Edit_Status_Dimension_ID IN ({string.Join(", ", this.allowedPurchaseDocumentStatusIds)})
 )";
             // if no documents use this storage space, pass the check
-            var table = (Table)this.Portal.GetTableNoCacheUpdate(sql);
+            var table = this.Portal.GetTableNoCacheUpdate(sql);
             // With no available items and no open linked documents, deactivation is allowed.
             if (table.RowCount == 0)
                 return;

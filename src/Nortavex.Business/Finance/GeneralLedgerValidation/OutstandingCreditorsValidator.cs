@@ -146,7 +146,7 @@ ORDER BY PurchaseDocument_Date";
         {
             var form = parentBI.CreateTypedItem<ValidationResultGridView>(Objects.DifferenceOutstandingCreditorsOfFinancialAccounts.Guid);
             form.Details = differentBalanceTable;
-            ((BusinessItem)form).Show();
+            form.Show();
         }
     }
 }

@@ -24,7 +24,7 @@ namespace Nortavex.Business.Job.Monitor
             // The connector name picks the SQL template, e.g. "Exchange" gives
             // SQLTemplate.HealthMonitoring.ExchangeConnector.ExportSyncState. The result must have
             // the columns Username, ItemVersion, PortalItemVersion and Date.
-            var sql = portal.Application.StartItem.ReplaceSQL($"[{{SQLTemplate.HealthMonitoring.{ConnectorName}Connector.ExportSyncState}}]", true, (IDictionary)null, false);
+            var sql = portal.Application.StartItem.ReplaceSQL($"[{{SQLTemplate.HealthMonitoring.{ConnectorName}Connector.ExportSyncState}}]", true, null, false);
 
             var tb = portal.GetTableNoCacheUpdate(sql);
             if (tb.RowCount > 0)

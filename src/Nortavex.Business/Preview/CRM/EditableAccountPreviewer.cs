@@ -152,7 +152,7 @@ WHERE [Account_ID] = @selectedItemId",
                 SaveButtonCaption = new CaptionInfo
                 {
                     Text = this.GetTranslationText("Save"),
-                    Image = (Image)this.DataProvider.Portal.Images.GetImage(
+                    Image = this.DataProvider.Portal.Images.GetImage(
                         "folder_saveto",
                         new Size(16, 16),
                         ImageCache.MatchingRule.Exact),
@@ -161,7 +161,7 @@ WHERE [Account_ID] = @selectedItemId",
                 OpenSelectedItemCaption = new CaptionInfo
                 {
                     Text = this.GetTranslationText("Edit"),
-                    Image = (Image)this.DataProvider.Portal.Images.GetImage(
+                    Image = this.DataProvider.Portal.Images.GetImage(
                         "GenOpenDetails",
                         new Size(16, 16),
                         ImageCache.MatchingRule.Exact),
@@ -170,7 +170,7 @@ WHERE [Account_ID] = @selectedItemId",
                 MakePhoneCallCaption = new CaptionInfo
                 {
                     Text = this.GetTranslationText("Call"),
-                    Image = (Image)this.DataProvider.Portal.Images.GetImage(
+                    Image = this.DataProvider.Portal.Images.GetImage(
                         "phone",
                         new Size(16, 16),
                         ImageCache.MatchingRule.Exact),
@@ -179,7 +179,7 @@ WHERE [Account_ID] = @selectedItemId",
                 SendEmailCaption = new CaptionInfo
                 {
                     Text = this.GetTranslationText("Email"),
-                    Image = (Image)this.DataProvider.Portal.Images.GetImage(
+                    Image = this.DataProvider.Portal.Images.GetImage(
                         "mail",
                         new Size(16, 16),
                         ImageCache.MatchingRule.Exact),
@@ -188,7 +188,7 @@ WHERE [Account_ID] = @selectedItemId",
                 VisitWebSiteCaption = new CaptionInfo
                 {
                     Text = this.GetTranslationText("WebSite"),
-                    Image = (Image)this.DataProvider.Portal.Images.GetImage(
+                    Image = this.DataProvider.Portal.Images.GetImage(
                         "website",
                         new Size(16, 16),
                         ImageCache.MatchingRule.Exact),

@@ -22,7 +22,7 @@ namespace Nortavex.Business.Preview.CRM
             var control = new ProjectContributionMarginControl();
             // The data provider is cast to IControlDataProvider to reach the portal translation. A
             // provider that does not implement it throws InvalidCastException here.
-            control.Init(backColor, ((IControlDataProvider)DataProvider).Portal.Translation);
+            control.Init(backColor, DataProvider.Portal.Translation);
             return control;
         }
 

@@ -146,7 +146,7 @@ namespace Nortavex.Business.Preview.Sales
             filters.Add(new ViewGridColumnNumberFilterInfo
             {
                 FieldName = "SalesDocument_Number",
-                FilterFormCaption = ((IControlDataProvider)this.DataProvider).Portal.Translation.GetTranslationText("*_Number")
+                FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText("*_Number")
             });
 
             // Dates are filtered without a time part and offer only the listed ranges.
@@ -154,7 +154,7 @@ namespace Nortavex.Business.Preview.Sales
             {
                 FieldName = "SalesDocument_Date",
                 WithTime = false,
-                FilterFormCaption = ((IControlDataProvider)this.DataProvider).Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey),
+                FilterFormCaption = DataProvider.Portal.Translation.GetTranslationText(DateColumnFilterCaptionKey),
                 Options = default(DateFilterOptions)
                     | default(DateFilterOptions)
                     | default(DateFilterOptions)

@@ -31,7 +31,7 @@ namespace Nortavex.Business.Products.PriceCalculator
 
             // A percent of 12.5 gives "12.5 % text" followed by a newline, and 10 gives "10 %
             // text". Each entry ends its own line so that entries can be joined.
-            return ((Decimal)discount.DiscountPercent).ToString("0.##") + " % " + text + Environment.NewLine;
+            return discount.DiscountPercent.ToString("0.##") + " % " + text + Environment.NewLine;
         }
     }
 }

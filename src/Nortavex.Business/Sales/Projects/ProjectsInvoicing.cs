@@ -155,7 +155,7 @@ namespace Nortavex.Business.Sales.Projects
 			// offered to the user.
 			if (String.CompareOrdinal(sender.Name, PropertyNameRuntimeProjectInvoicingRuleMaxAmount) == 0 && this.Visible)
 			{
-				((OblaTec.BW2Browser.Forms.Control)Host).Modified = true;
+				Host.Modified = true;
 			}
 		}
 		#region Menu Item -> New

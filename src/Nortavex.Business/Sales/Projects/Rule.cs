@@ -287,7 +287,7 @@ AND Service_ProjectTask_ID = {0}", m_ProjectTaskID);
 		public static void OnDeleteItem(long ItemID, BusinessObjectInfo BOI, DeleteInfo DeleteInfo)
 		{
 			// An executed rule cannot be deleted, because its services are already on invoices.
-			if (Convert.ToDateTime((BOI as StreamBasedInfo).Portal.GetSQLValue("SELECT ProjectInvoicingRuleItem_ExecutedOnDate FROM terpProjectInvoicingRulesItems WHERE ProjectInvoicingRuleItem_ID = " + ItemID)) != DateTime.MinValue)
+			if (Convert.ToDateTime(BOI.Portal.GetSQLValue("SELECT ProjectInvoicingRuleItem_ExecutedOnDate FROM terpProjectInvoicingRulesItems WHERE ProjectInvoicingRuleItem_ID = " + ItemID)) != DateTime.MinValue)
 			{
                 throw new BW2CancelledException("ProjectInvoicingRuleHasInvoices");
             }

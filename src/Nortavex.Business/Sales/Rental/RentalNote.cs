@@ -929,7 +929,7 @@ WHERE Account_ID = {0}",
 
 				foreach(var timePickerName in timePickerNames)
 				{
-					var timePicker = Host[timePickerName] as OblaTec.BW2Browser.Forms.Control;
+					var timePicker = Host[timePickerName];
 
 					if(timePicker != null)
 					{

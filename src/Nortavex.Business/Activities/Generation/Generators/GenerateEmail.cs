@@ -182,7 +182,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
 
 			foreach (var picture in template.Pictures)
 			{
-				((OblaTec.BusinessSuite.Activities.ActivityBase)bi).Pictures.Add(picture.Key, picture.Value);
+				bi.Pictures.Add(picture.Key, picture.Value);
 			}
 		}
 

@@ -400,7 +400,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
             // and adds the dates and reminder, so RecurrenceUpdatePropertiesHaveChanged can tell
             // whether this new occurrence was edited.
             var propertyValues = RecurrenceService.AppointmentCreateProperties
-                .ToDictionary(x => x.Item2, x => (object)parentRecurrence.Properties[x.Item1].Value);
+                .ToDictionary(x => x.Item2, x => parentRecurrence.Properties[x.Item1].Value);
             propertyValues.Add("Activity_DateStart", this.StartDate);
             propertyValues.Add("Activity_DateEnd", this.EndDate);
             propertyValues.Add("Activity_DateReminder", this.Properties["Activity_DateReminder"].ValueAsDateTime);

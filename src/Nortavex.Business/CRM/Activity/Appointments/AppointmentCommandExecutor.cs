@@ -111,11 +111,11 @@ namespace Nortavex.Business.CRM.Activity.Appointments {
         /// start to the current start and blocks that date in the series.
         /// </summary>
         private void ChangeRecurrenceOnSave(DBScript dbs, Appointment appointment, Hashtable propertyResolver, ItemUniqueId recurrenceUniqueId) {
-            ((BusinessItem)appointment).Properties["CalendarActivity_DateOriginalStart"].Value = appointment.StartDate;
+            appointment.Properties["CalendarActivity_DateOriginalStart"].Value = appointment.StartDate;
 
             // A new appointment has ID 0 until the script runs, so the SQL refers to it through
             // its GUID resolver instead of a literal id.
-            string resolverId = ((BusinessItem)appointment).ID != 0 ? ((BusinessItem)appointment).ID.ToString() : ResolveID.GetResolverString(dbs, ((BusinessItem)appointment).GUID);
+            string resolverId = appointment.ID != 0 ? appointment.ID.ToString() : ResolveID.GetResolverString(dbs, appointment.GUID);
             dbs.AddSQL($@"UPDATE terpActivities SET Activity_Recurrence_ID = {ResolveID.GetResolverString(dbs, recurrenceUniqueId.Guid)}
 WHERE Activity_ID = {resolverId}");
 
@@ -129,10 +129,10 @@ WHERE Activity_ID = {resolverId}");
             var blockDateService = new RecurrenceBlockDatesService(this.portal);
             // Only a saved appointment can already have a block date to replace; a new one has
             // none.
-            if (((BusinessItem)appointment).ID != 0) {
-                blockDateService.DeleteAppointmentBlockDate(dbs, ((BusinessItem)appointment).ID);
+            if (appointment.ID != 0) {
+                blockDateService.DeleteAppointmentBlockDate(dbs, appointment.ID);
             }
-            blockDateService.BlockDate(dbs, appointment.StartDate, recurrenceUniqueId, ((BusinessItem)appointment).UniqueId, appointment.StartDate, appointment.EndDate);
+            blockDateService.BlockDate(dbs, appointment.StartDate, recurrenceUniqueId, appointment.UniqueId, appointment.StartDate, appointment.EndDate);
 
             // Lets the caller's later inserts for this item resolve Activity_Recurrence_ID to the
             // recurrence created in this script.

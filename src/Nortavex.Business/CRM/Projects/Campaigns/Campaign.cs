@@ -674,7 +674,7 @@ AND CampaignTarget_ID IN ({string.Join(",", targetIds)})";
                             Layout = new StartDelayViewModelLayout
                             {
                                 Title = Portal.Translation.GetTranslationText("GenerationParameters"),
-                                BackColor = ((Control) Host).Container.Backcolor,
+                                BackColor = Host.Container.Backcolor,
                                 OkCaption = Portal.Translation.GetTranslationText("OK"),
                                 CancelCaption = Portal.Translation.GetTranslationText("Cancel"),
                                 StartCaption = Portal.Translation.GetTranslationText("StartGeneration"),

@@ -127,7 +127,7 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 					// builder.
 					case ClearedDebtorInvoiceCreatePaymentBuilder b: 
 						List<DocumentData> documents = new[] { (DocumentData)b.Invoice }.ToList();
-						documents.AddRange(((CreateDebtorPaymentBuilder)b).DocumentsForClearing);
+						documents.AddRange(b.DocumentsForClearing);
 						return documents;
 					default: return Enumerable.Empty<DocumentData>();
 				}

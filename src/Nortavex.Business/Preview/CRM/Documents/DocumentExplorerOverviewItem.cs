@@ -146,7 +146,7 @@ namespace Nortavex.Business.Preview.CRM.Documents
                 ControlName = "DocumentExplorerView",
                 hostControl = hostControl,
                 documentExplorerViewController = this,
-                BreadRootImage = (Image)Portal.Images.GetImage("folder", new Size(16, 16), ImageCache.MatchingRule.Exact),
+                BreadRootImage = Portal.Images.GetImage("folder", new Size(16, 16), ImageCache.MatchingRule.Exact),
                 StylesRibbonPageText = Portal.Translation.GetTranslationText("Styles"),
                 StylesRibbonGroupText = Portal.Translation.GetTranslationText("Modes"),
                 DocumentExplorerSettings = LoadSettings()
@@ -374,9 +374,9 @@ namespace Nortavex.Business.Preview.CRM.Documents
                 else
                 {
                     string type = Convert.ToString(row["Document_Type"]);
-                    smallImage = (Image)portal.Images.GetImage(type, new Size(16, 16), ImageCache.MatchingRule.Exact);
-                    mediumImage = (Image)portal.Images.GetImage(type, new Size(32, 32), ImageCache.MatchingRule.Exact);
-                    largeImage = (Image)portal.Images.GetImage(type, new Size(128, 128), ImageCache.MatchingRule.Exact);
+                    smallImage = portal.Images.GetImage(type, new Size(16, 16), ImageCache.MatchingRule.Exact);
+                    mediumImage = portal.Images.GetImage(type, new Size(32, 32), ImageCache.MatchingRule.Exact);
+                    largeImage = portal.Images.GetImage(type, new Size(128, 128), ImageCache.MatchingRule.Exact);
                 }
 
 

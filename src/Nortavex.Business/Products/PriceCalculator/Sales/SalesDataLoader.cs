@@ -104,7 +104,7 @@ WHERE ProductVariantPrize_ID = {parameters.ProductVariantId}");
 
             // A product group of 0 means the product has no group, and
             // GetProductAndDiscountGroupCondition then matches rows with a null group column.
-            var groupId = portal.Cache.GetItemID((long)parameters.ProductId, "[{Product_Group_Dimension_ID}]");
+            var groupId = portal.Cache.GetItemID(parameters.ProductId, "[{Product_Group_Dimension_ID}]");
             var groupCondition = GetProductAndDiscountGroupCondition(groupId, parameters.AccountId);
 
             // This matches discounts for the variant itself or for any matching product group or
