@@ -75,7 +75,7 @@ namespace Nortavex.Connectivity.DataImport
             {
                 this.ImportGatewayObject(dbs, ref importedCount);
                 // The first row of a document also supplies its first line.
-                m_CurrentObject = (GatewayObject)new SalesDocument(m_Items, m_ItemResolver.KeyFields.First<string>());
+                m_CurrentObject = new SalesDocument(m_Items, m_ItemResolver.KeyFields.First<string>());
                 m_KeyValue = m_CurrentObject.Key;
             }
             else

@@ -115,7 +115,7 @@ AND ProductVariantAccount_ProductVariant_ID = {2}", m_Portal.GetItemIDbyGUID(m_B
                     else
                     {
                         bItem.Close();
-                        bItem = biProduct.OpenItem((Int64)existingRowId, m_Portal.GetItemIDbyGUID(m_BOGUID), BusinessItem.OpenStyle.OpenForWrite);
+                        bItem = biProduct.OpenItem(existingRowId, m_Portal.GetItemIDbyGUID(m_BOGUID), BusinessItem.OpenStyle.OpenForWrite);
                     }
                 }
             }        
