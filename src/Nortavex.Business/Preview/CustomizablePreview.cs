@@ -64,8 +64,7 @@ namespace Nortavex.Business.Preview
                 // queries, so both sides take the same lock.
                 lock ( this.lockSelectedItem )
                 {
-                    ItemUniqueId tmp = this.selectedItem;
-                    return tmp;
+                    return this.selectedItem;
                 }
             }
             set

@@ -382,8 +382,7 @@ namespace Nortavex.Business.Preview.Activity.PortalTask
 
             var data = dbRes["finalDataSQL"].ToList();
 
-            var res = ProcessKanbanData( data );
-            return res;
+            return ProcessKanbanData( data );
         }
 
         /// <summary>
