@@ -13,7 +13,7 @@ namespace Nortavex.Business.Sales.Rental
         { }
 
         /// <summary>
-        /// Final invoice: working days up to the rental end, one item of type 2, then transport,
+        /// Final invoice: working days up to the rental end, one provision item, then transport,
         /// flat rate and fuel only when above zero.
         /// </summary>
         public IReadOnlyList<RentalInvoicingItem> GetInvoiceItems()
@@ -22,8 +22,8 @@ namespace Nortavex.Business.Sales.Rental
 
             List<RentalInvoicingItem> ret = new List<RentalInvoicingItem>()
             {
-                new RentalInvoicingItem() {ItemType = 1, Quantity = numberOfWorkDays},
-                new RentalInvoicingItem() {ItemType = 2, Quantity = 1 },
+                new RentalInvoicingItem() {ItemType = RentalInvoicingItemTypes.Rent, Quantity = numberOfWorkDays},
+                new RentalInvoicingItem() {ItemType = RentalInvoicingItemTypes.Provision, Quantity = 1 },
             };
 
             // Both legs are billed as quantity; AdditionalCosts lets each leg hold a quantity or a
@@ -32,19 +32,19 @@ namespace Nortavex.Business.Sales.Rental
 
             if (transportCost > 0)
             {
-                ret.Add(new RentalInvoicingItem() { ItemType = 3, Quantity = transportCost });
+                ret.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.Transportation, Quantity = transportCost });
             }
 
             decimal transportFlatRate = TransportToLocation.FlatRate + TransportFromLocation.FlatRate;
 
             if (transportFlatRate > 0)
             {
-                ret.Add(new RentalInvoicingItem() { ItemType = 5, Quantity = 1, Price = transportFlatRate});
+                ret.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.TransportationFlatRate, Quantity = 1, Price = transportFlatRate});
             }
 
             if (FuelRefillQuantity > 0)
             {
-                ret.Add(new RentalInvoicingItem() { ItemType = 4, Quantity = FuelRefillQuantity });
+                ret.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.FuelRefill, Quantity = FuelRefillQuantity });
             }
 
             return ret;
@@ -65,32 +65,32 @@ namespace Nortavex.Business.Sales.Rental
 
             var currentPartialInvoiceItems = new List<RentalInvoicingItem>()
             {
-                new RentalInvoicingItem() {ItemType = 1, Quantity = numberOfWorkDays}
+                new RentalInvoicingItem() {ItemType = RentalInvoicingItemTypes.Rent, Quantity = numberOfWorkDays}
             };
 
-            // The type 2 item is billed only once across partial invoices.
-            if (!this.ExistingInvoiceItems.Any(x => x.ItemType == 2))
+            // The provision item is billed only once across partial invoices.
+            if (!this.ExistingInvoiceItems.Any(x => x.ItemType == RentalInvoicingItemTypes.Provision))
             {
-                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = 2, Quantity = 1 });
+                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.Provision, Quantity = 1 });
             }
 
             // Only the outbound leg counts here; only the part above what is already invoiced is
             // added, e.g. 120 planned minus 80 invoiced gives 40.
             decimal transportCost = TransportToLocation.Quantity;
-            decimal existingTransportCost = this.ExistingInvoiceItems.Where(x => x.ItemType == 3).Sum(x => x.Quantity);
+            decimal existingTransportCost = this.ExistingInvoiceItems.Where(x => x.ItemType == RentalInvoicingItemTypes.Transportation).Sum(x => x.Quantity);
 
             if (transportCost > existingTransportCost)
             {
-                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = 3, Quantity = transportCost - existingTransportCost });
+                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.Transportation, Quantity = transportCost - existingTransportCost });
             }
 
             decimal transportFlatRate = TransportToLocation.FlatRate;
             // Existing prices may be null; a null sum counts as 0.
-            decimal existingTransportFlatRate = this.ExistingInvoiceItems.Where(x => x.ItemType == 5).Sum(x => x.Price) ?? 0;
+            decimal existingTransportFlatRate = this.ExistingInvoiceItems.Where(x => x.ItemType == RentalInvoicingItemTypes.TransportationFlatRate).Sum(x => x.Price) ?? 0;
 
             if (transportFlatRate > existingTransportFlatRate)
             {
-                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = 5, Quantity = 1, Price = transportFlatRate - existingTransportFlatRate});
+                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.TransportationFlatRate, Quantity = 1, Price = transportFlatRate - existingTransportFlatRate});
             }
 
             return currentPartialInvoiceItems;

@@ -24,26 +24,26 @@ namespace Nortavex.Business.Sales.Rental
 
             List<RentalInvoicingItem> ret = new List<RentalInvoicingItem>()
             {
-                new RentalInvoicingItem() {ItemType = 1, Quantity = quantity},
-                new RentalInvoicingItem() {ItemType = 2, Quantity = 1 },
+                new RentalInvoicingItem() {ItemType = RentalInvoicingItemTypes.Rent, Quantity = quantity},
+                new RentalInvoicingItem() {ItemType = RentalInvoicingItemTypes.Provision, Quantity = 1 },
             };
 
             decimal transportCost = TransportToLocation.Quantity + TransportFromLocation.Quantity;
 
             if (transportCost > 0)
             {
-                ret.Add(new RentalInvoicingItem() { ItemType = 3, Quantity = transportCost });
+                ret.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.Transportation, Quantity = transportCost });
             }
 
             decimal transportFlatRate = TransportToLocation.FlatRate + TransportFromLocation.FlatRate;
             if (transportFlatRate > 0)
             {
-                ret.Add(new RentalInvoicingItem() { ItemType = 5, Quantity = 1, Price = transportFlatRate});
+                ret.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.TransportationFlatRate, Quantity = 1, Price = transportFlatRate});
             }
 
             if (FuelRefillQuantity > 0)
             {
-                ret.Add(new RentalInvoicingItem() { ItemType = 4, Quantity = FuelRefillQuantity });
+                ret.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.FuelRefill, Quantity = FuelRefillQuantity });
             }
 
             return ret;
@@ -59,30 +59,30 @@ namespace Nortavex.Business.Sales.Rental
 
             var currentPartialInvoiceItems = new List<RentalInvoicingItem>()
             {
-                new RentalInvoicingItem() {ItemType = 1, Quantity = quantity}
+                new RentalInvoicingItem() {ItemType = RentalInvoicingItemTypes.Rent, Quantity = quantity}
             };
 
-            if (!this.ExistingInvoiceItems.Any(x => x.ItemType == 2))
+            if (!this.ExistingInvoiceItems.Any(x => x.ItemType == RentalInvoicingItemTypes.Provision))
             {
-                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = 2, Quantity = 1 });
+                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.Provision, Quantity = 1 });
             }
 
             // Outbound transport only, less what earlier partial invoices already billed.
             decimal transportCost = TransportToLocation.Quantity;
-            decimal existingTransportCost = this.ExistingInvoiceItems.Where(x => x.ItemType == 3).Sum(x => x.Quantity);
+            decimal existingTransportCost = this.ExistingInvoiceItems.Where(x => x.ItemType == RentalInvoicingItemTypes.Transportation).Sum(x => x.Quantity);
 
             if (transportCost > existingTransportCost)
             {
-                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = 3, Quantity = transportCost - existingTransportCost });
+                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.Transportation, Quantity = transportCost - existingTransportCost });
             }
 
             decimal transportFlatRate = TransportToLocation.FlatRate;
             // A null sum of earlier flat-rate prices counts as 0.
-            decimal existingTransportFlatRate = this.ExistingInvoiceItems.Where(x => x.ItemType == 5).Sum(x => x.Price) ?? 0;
+            decimal existingTransportFlatRate = this.ExistingInvoiceItems.Where(x => x.ItemType == RentalInvoicingItemTypes.TransportationFlatRate).Sum(x => x.Price) ?? 0;
 
             if (transportFlatRate > existingTransportFlatRate)
             {
-                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = 5, Quantity = 1, Price = transportFlatRate - existingTransportFlatRate});
+                currentPartialInvoiceItems.Add(new RentalInvoicingItem() { ItemType = RentalInvoicingItemTypes.TransportationFlatRate, Quantity = 1, Price = transportFlatRate - existingTransportFlatRate});
             }
 
             return currentPartialInvoiceItems;
