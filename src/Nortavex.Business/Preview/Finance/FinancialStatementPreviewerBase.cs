@@ -295,16 +295,16 @@ WHERE FinancialStatementItem_FinancialStatement_ID = @selectedItemId";
         private string UserGridSettingsKey => $"{GetType().Name}_{Preview.Name}_Grid";
         
 	    /// <summary>
-	    /// Status 1 opens the item linked by the clicked column, status 0 starts the line's wizard,
-	    /// and any other status does nothing.
+	    /// A linked line opens the item linked by the clicked column, an open line starts the line's
+	    /// wizard, and any other status does nothing.
 	    /// </summary>
 	    private void OnDoubleClickItem(TItem item, string propertyName)
         {
-            if (item.StatusNumber == 1)
+            if (item.StatusNumber == (int)Business.Finance.Processing.FinancialStatementItemStatus.Linked)
             {
                 OpenLinkedDocument(item, propertyName);
             }
-            if (item.StatusNumber == 0)
+            if (item.StatusNumber == (int)Business.Finance.Processing.FinancialStatementItemStatus.Open)
             {
                 RunWizard(item);
             }
