@@ -23,7 +23,9 @@ namespace Nortavex.Connectivity.DataImport
 		/// example, the architect's city is at 48 + 5 = 53. The first two blocks are 27 columns
 		/// wide and the rest are 24, which is why only they hold the second contact at +24..+26.
 		/// </summary>
-		private readonly int[] AddressColumnOffsets = { 48, 75, 102, 126, 150, 174, 198, 222, 246 };
+		private readonly int[] AddressColumnOffsets = { ColumnOffsetArchitect, ColumnOffsetClient,
+			ColumnOffsetClientRepresentative, ColumnOffsetHlkp, ColumnOffsetSanitary, ColumnOffsetElectricity,
+			ColumnOffsetContractor, ColumnOffsetGeneralContractor, ColumnOffsetEngineer };
 
 
 		private const int ColumnProjectId = 0;
@@ -91,7 +93,7 @@ namespace Nortavex.Connectivity.DataImport
 		private const int ColumnAccountContact2LastName = 26;
 
 		/// <summary>
-		/// These match the entries of AddressColumnOffsets and must be changed together with them.
+		/// The start columns of the company blocks, as AddressColumnOffsets lists them.
 		/// </summary>
 		private const int ColumnOffsetArchitect = 48;
 		private const int ColumnOffsetClient = 75;

@@ -21,7 +21,8 @@ namespace Nortavex.Connectivity.DataImport {
         /// Blocks are 10 columns wide (account fields +0..+9) and are listed in role order, not
         /// column order: role 0 starts at column 21.
         /// </summary>
-        private readonly int[] AddressColumnOffsets = { 21, 1, 11, 31 };
+        private readonly int[] AddressColumnOffsets = { ColumnOffsetArchitect, ColumnOffsetClient,
+            ColumnOffsetClientRepresentative, ColumnOffsetClientPrivate };
 
         private const int ColumnProjectId = 0;
         private const int ColumnTitle = 41;
@@ -70,7 +71,7 @@ namespace Nortavex.Connectivity.DataImport {
         private const int ColumnAccountWebSite = 9;
 
         /// <summary>
-        /// These must match the entries of AddressColumnOffsets.
+        /// The start columns of the company blocks, as AddressColumnOffsets lists them.
         /// </summary>
         private const int ColumnOffsetArchitect = 21;
         private const int ColumnOffsetClient = 1;
