@@ -44,7 +44,7 @@ namespace Nortavex.Business.Tests
         }
 
         [Fact]
-        public void PaymentInstructionBecomesCollectivePain001ThroughPart023()
+        public void PaymentInstructionBecomesCollectivePain001ThroughPaymentGenerator()
         {
             var document = new PaymentInstructionDocument { MessageUniqueId = "261214120000UBSEUR1218" };
             var sepa = Line(document, PaymentMethodType.Sepa, 100.50m);
