@@ -1194,11 +1194,11 @@ VALUES (@1, {0}, {1})", m_FormatType, projectId), externalId);
                         Phone = account.Phone,
                     };
 
-                    Nortavex.ObjectModel.ItemUniqueId result1 = wizard.VerifyAccount(model);
-                    if (!result1.IsEmpty)
+                    Nortavex.ObjectModel.ItemUniqueId verifiedAccountId = wizard.VerifyAccount(model);
+                    if (!verifiedAccountId.IsEmpty)
                     {
-                        accountId = new ItemUniqueId(result1.Id, result1.Boid, result1.Guid);
-                        CreateAccountMapping(account.ExternalKey, result1);
+                        accountId = new ItemUniqueId(verifiedAccountId.Id, verifiedAccountId.Boid, verifiedAccountId.Guid);
+                        CreateAccountMapping(account.ExternalKey, verifiedAccountId);
                     }
                 }
 
