@@ -48,7 +48,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
         };
 
         private RecurrenceControl recurrenceControl;
-        private Nortavex.Business.Recurrence.Recurrence currenceRecurrence;
+        private Nortavex.Business.Recurrence.Recurrence recurrence;
         private IDictionary<BusinessProperty, Action<IInteractive, BusinessProperty, object>> propertyChangedActions;
         private IDictionary<BusinessProperty, Func<IInteractive, BusinessProperty, object, bool>> propertyValidationFuncs;
 
@@ -339,7 +339,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                     // A failed pattern check or factory call shows its message and leaves the
                     // dialog open with no result set. Recurrence then keeps its previous value.
                     recurrenceControl.AssertPatternIsValid();
-                    currenceRecurrence = RecurrenceFactory.CreateRecurrence(this, mapRecurrenceProperties);
+                    recurrence = RecurrenceFactory.CreateRecurrence(this, mapRecurrenceProperties);
                     DialogResult = BW2DialogResult.OK;
                 }
                 catch(Exception ex)
@@ -353,7 +353,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
         {
             get
             {
-                return currenceRecurrence;
+                return recurrence;
             }
             set
             {
@@ -363,7 +363,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                     // would recompute the end date or count from a half-filled pattern and
                     // overwrite the values read from the recurrence.
                     SuppressPropertyChanged = true;
-                    currenceRecurrence = value;
+                    recurrence = value;
                     Properties[PatternDimensionPropertyName].Value = RecurrenceFactory.ConverPatternTypeToGuid(value.PatternType);
                     Properties[IntervalPropertyName].Value = value.Interval;
                     // Each pattern kind fills only its own fields. Fields belonging to other kinds
