@@ -19,7 +19,7 @@ namespace Nortavex.Workflows.Business.CustomerService
         #region Properties
         protected override string BrowseGuid
         {
-            get { return "9e7f107f-18e1-4d39-ae9f-d81803535672"; }
+            get { return Nortavex.Business.Constants.CustomerServices.Objects.ServiceRequestStatus.Guid; }
         }
         #endregion
     }

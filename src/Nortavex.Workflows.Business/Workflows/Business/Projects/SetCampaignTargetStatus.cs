@@ -16,7 +16,7 @@ namespace Nortavex.Workflows.Business.Projects
         #region Properties
         protected override string BrowseGuid
         {
-            get { return "cc4f03a5-eca2-43f1-bc7f-73b4c550f415"; }
+            get { return Nortavex.Business.Constants.Projects.Objects.CampaignTargetStatus.Guid; }
         }
         #endregion
     }

@@ -32,7 +32,7 @@ namespace Nortavex.Workflows.Business.Utilities
                 {
                     retval = base.ValidationRuleSQL + " AND ";
                 }
-                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID("856ead91-d193-4b17-84af-c4c1a2d47c62") + ")";
+                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID(Nortavex.Business.Constants.Activities.Objects.DocumentTemplate.Guid) + ")";
 
                 return retval;
             }

@@ -32,7 +32,7 @@ namespace Nortavex.Workflows.Business.Utilities
                 {
                     retval = base.ValidationRuleSQL + " AND ";
                 }
-                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID("4ee4a6b2-b419-4e94-85c0-210d7c367d40") + ")";
+                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID(Nortavex.Business.Constants.Activities.Objects.EmailTemplate.Guid) + ")";
 
                 return retval;
             }

@@ -32,7 +32,7 @@ namespace Nortavex.Workflows.Business.Utilities
                 {
                     retval = base.ValidationRuleSQL + " AND ";
                 }
-                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID("eba1218d-4d90-4c36-a618-c48d89f997ae") + ")";
+                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID(Nortavex.Business.Constants.Activities.Objects.PhoneCallTemplate.Guid) + ")";
 
                 return retval;
             }

@@ -33,7 +33,7 @@ namespace Nortavex.Workflows.Business.Utilities
                 }
                 // The selector's business object id is resolved from a fixed GUID each time the
                 // rule is read.
-                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID("b98370f2-107e-4d80-a866-9d86a7920385") + ")";
+                retval += "(ActivityTemplateSelector_BusinessObject_ID = " + Portal.CurrentInstance.GetItemIDbyGUID(Nortavex.Business.Constants.Activities.Objects.TaskTemplate.Guid) + ")";
 
                 return retval;
             }
