@@ -542,7 +542,7 @@ ORDER BY [EmailRule_OrderBy]";
                     AvailableValues = new AvailableBrowseValues
                     {
                         GetDisplayTextFunc = id => Portal.Cache.GetItemTextMedium(id),
-                        GetValueFunc = id => Browse("bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", id, "(Personnel_Active = 1)", string.Empty)
+                        GetValueFunc = id => Browse(Constants.Organization.Groups.Employees.Guid, id, "(Personnel_Active = 1)", string.Empty)
                     }
                 },
                 new RuleFilterCriteriaInfo
@@ -552,7 +552,7 @@ ORDER BY [EmailRule_OrderBy]";
                     AvailableValues = new AvailableBrowseValues
                     {
                         GetDisplayTextFunc = id => Portal.Cache.GetItemTextMedium(id),
-                        GetValueFunc = id => Browse("bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", id, "(Personnel_Active = 1)", string.Empty)
+                        GetValueFunc = id => Browse(Constants.Organization.Groups.Employees.Guid, id, "(Personnel_Active = 1)", string.Empty)
                     }
                 },
                 new RuleFilterCriteriaInfo
@@ -562,7 +562,7 @@ ORDER BY [EmailRule_OrderBy]";
                     AvailableValues = new AvailableBrowseValues
                     {
                         GetDisplayTextFunc = id => Portal.Cache.GetItemTextMedium(id),
-                        GetValueFunc = id => Browse("bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", id, "(Personnel_Active = 1)", string.Empty)
+                        GetValueFunc = id => Browse(Constants.Organization.Groups.Employees.Guid, id, "(Personnel_Active = 1)", string.Empty)
                     }
                 },
                 new RuleFilterCriteriaInfo
@@ -572,7 +572,7 @@ ORDER BY [EmailRule_OrderBy]";
                     AvailableValues = new AvailableBrowseValues
                     {
                         GetDisplayTextFunc = id => Portal.Cache.GetItemTextMedium(id),
-                        GetValueFunc = id => Browse("bf18e7d7-ffc0-4899-bb91-76b7411fdb6e", id, "(Personnel_Active = 1)", string.Empty)
+                        GetValueFunc = id => Browse(Constants.Organization.Groups.Employees.Guid, id, "(Personnel_Active = 1)", string.Empty)
                     }
                 },
                 new RuleFilterCriteriaInfo

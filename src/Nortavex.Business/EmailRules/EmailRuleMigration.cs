@@ -70,7 +70,7 @@ namespace Nortavex.Business.EmailRules
         {
             // The rule is opened from a fixed object GUID; the finally block closes it even when a
             // conversion step throws, so a failed row leaves nothing open.
-            EmailRule emailRule = this.portal.CreateItem("9eac4455-f96a-48c4-af97-ec2f0db4cb7f", false) as EmailRule;
+            EmailRule emailRule = this.portal.CreateItem(EmailRuleConstants.EmailRuleBusinessObjectGuid, false) as EmailRule;
             try
             {
                 // The account must be set before InitEmailRule, so the rule info it builds matches

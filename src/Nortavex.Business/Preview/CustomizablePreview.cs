@@ -584,7 +584,7 @@ namespace Nortavex.Business.Preview
             // FileDocument causes a NullReferenceException.
             string tmpFilePath = itemWithTempFile.GetDocumentCopy();
 
-            var import = (IImportWizard)this.dataProviderPortal.CreateItem("d9207601-d66a-459e-b662-04b7383a3b76", false);
+            var import = (IImportWizard)this.dataProviderPortal.CreateItem(Constants.Activities.Objects.ImportAppointmentsWizard.Guid, false);
             import.FilePath = tmpFilePath;
             import.Show();
         }

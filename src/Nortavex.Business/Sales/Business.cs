@@ -114,17 +114,17 @@ namespace Nortavex.Business.Sales
 			purchaseDocumentIds = new List<long>();
 			salesDocumentIds = new List<long>();
 			salesDocumentBoids = new HashSet<long>();
-			salesDocumentBoids.Add(portal.GetItemIDbyGUID("7265cc81-e817-4790-a3eb-3a7a048498ce")); // Invoice
-			salesDocumentBoids.Add(portal.GetItemIDbyGUID("f7bb890d-c2eb-4867-8e9f-09c36a11419e")); // Credit Note
-			salesDocumentBoids.Add(portal.GetItemIDbyGUID("1edebacb-73c6-496c-9005-ac9ab9ac79f6")); // Refund
-			salesDocumentBoids.Add(portal.GetItemIDbyGUID("7d4c451b-71bb-463c-92a6-94ddc3b08552")); // Payment
-			accountBoid = portal.GetItemIDbyGUID("ac83260e-4585-4df0-bc37-8c90649a4e27"); // Account
+			salesDocumentBoids.Add(portal.GetItemIDbyGUID(Constants.Sales.Objects.Invoice.Guid));
+			salesDocumentBoids.Add(portal.GetItemIDbyGUID(Constants.Sales.Objects.CreditNote.Guid));
+			salesDocumentBoids.Add(portal.GetItemIDbyGUID(Constants.Sales.Objects.Refund.Guid));
+			salesDocumentBoids.Add(portal.GetItemIDbyGUID(Constants.Sales.Objects.Payment.Guid));
+			accountBoid = portal.GetItemIDbyGUID(Constants.Accounts.Objects.Account.Guid);
 
 			purchaseDocumentBoids = new HashSet<long>();
-			purchaseDocumentBoids.Add(portal.GetItemIDbyGUID("342d83f4-b83c-4b0b-8815-5088b192b7e2")); // Invoice
-			purchaseDocumentBoids.Add(portal.GetItemIDbyGUID("2b758ce3-0d4c-4a32-8fd6-6dd3b59a82a5")); // Credit Note
-			purchaseDocumentBoids.Add(portal.GetItemIDbyGUID("c18189a0-dc77-4dbd-8ff9-fdd28de84c42")); // Payment
-			purchaseDocumentBoids.Add(portal.GetItemIDbyGUID("ac8b765d-575b-4ece-8582-4d6918bb1d90")); // Refund
+			purchaseDocumentBoids.Add(portal.GetItemIDbyGUID(Constants.Purchase.Objects.Invoice.Guid));
+			purchaseDocumentBoids.Add(portal.GetItemIDbyGUID(Constants.Purchase.Objects.CreditNote.Guid));
+			purchaseDocumentBoids.Add(portal.GetItemIDbyGUID(Constants.Purchase.Objects.Payment.Guid));
+			purchaseDocumentBoids.Add(portal.GetItemIDbyGUID(Constants.Purchase.Objects.Refund.Guid));
 
 			// Starting one day back makes the first job run inside the time frame do a full pass
 			// over all accounts.

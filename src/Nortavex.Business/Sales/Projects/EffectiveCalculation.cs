@@ -29,7 +29,7 @@ namespace Nortavex.Business.Sales.Projects
 
         public List<BusinessItem> CreateInvoiceLines(long[] boids, long[] ids, Invoice invoice)
         {
-            AddServices services = (AddServices)invoice.CreateItem("44a72a7c-eeae-4c1f-8726-c1e6169af49f", false);
+            AddServices services = (AddServices)invoice.CreateItem(Constants.Sales.Objects.SelectServices.Guid, false);
             services.Properties["Runtime_Product_ID"].Value = m_ServiceGroupingProductID;
             services.Properties["Runtime_ProductVariant_ID"].Value = m_ServiceGroupingProductVariantID;
             services.Properties["Runtime_Project_ID"].Value = invoice.Properties["SalesDocument_Project_ID"].Value;

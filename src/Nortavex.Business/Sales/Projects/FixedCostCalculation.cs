@@ -41,7 +41,7 @@ namespace Nortavex.Business.Sales.Projects
             long companyID = Convert.ToInt64(invoice.Properties["SalesDocument_Company_ID"].Value);
             DateTime date = invoice.Properties["SalesDocument_Date"].ValueAsDateTime;
 
-            AddServices services = (AddServices)invoice.CreateItem("44a72a7c-eeae-4c1f-8726-c1e6169af49f", false);
+            AddServices services = (AddServices)invoice.CreateItem(Constants.Sales.Objects.SelectServices.Guid, false);
             services.Properties["Runtime_Product_ID"].Value = m_ProductID;
             services.Properties["Runtime_ProductVariant_ID"].Value = m_ProductVariantID;
 

@@ -109,7 +109,7 @@ ORDER BY COALESCE(ProjectInvoicingRuleItem_Date, {BusinessProperty.GetTimeStamp(
                 m_InvoiceGenerator.AddInvoiceLines(m_ProjectTaskID, r.CreateInvoiceLines(m_InvoiceGenerator.CurrentInvoice.Value.inv));
                 if (serviceIds != null && serviceIds.Length > 0)
                 {
-                    OblaTec.BusinessSuite.Sales.Documents.AddServices service = (OblaTec.BusinessSuite.Sales.Documents.AddServices)m_InvoiceGenerator.CurrentInvoice.Value.inv.CreateItem("44a72a7c-eeae-4c1f-8726-c1e6169af49f", false);
+                    OblaTec.BusinessSuite.Sales.Documents.AddServices service = (OblaTec.BusinessSuite.Sales.Documents.AddServices)m_InvoiceGenerator.CurrentInvoice.Value.inv.CreateItem(Constants.Sales.Objects.SelectServices.Guid, false);
                     r.UpdateServices(m_InvoiceGenerator.CurrentInvoice.Value.dbs, service);
                 }
                 r.UpdateRule();

@@ -25,7 +25,7 @@ namespace Nortavex.Business.Activities.Generation.Generators
 		{
 			// The new document is saved before its file content is copied and before links are
 			// created, because both use its GUID and UniqueId within the same script.
-			var bi = (DocumentBase)Portal.CurrentInstance.CreateItem("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8", false);
+			var bi = (DocumentBase)Portal.CurrentInstance.CreateItem(Constants.DocumentManagement.Objects.Document.Guid, false);
 			var replacements = new Dictionary<string, object>();
 			// Replacement data is loaded only when the subject, template name or assigned
 			// personnel contains a "[{" marker; otherwise the placeholder service starts with an
@@ -92,11 +92,11 @@ namespace Nortavex.Business.Activities.Generation.Generators
 
 			// Security settings are copied only for documents marked with this specific private
 			// dimension.
-			if (template.PrivateDimensionId == Portal.CurrentInstance.GetItemIDbyGUID("ce90a02a-ef4c-44e7-9876-62a9880d3f3a"))
+			if (template.PrivateDimensionId == Portal.CurrentInstance.GetItemIDbyGUID(Constants.DocumentManagement.Dimensions.DocumentSecurityCustom.Guid))
 			{
 				foreach (var setting in template.DocumentSecuritySettings)
 				{
-					var selectedSecurity = Portal.CurrentInstance.CreateItem("7a5fe7cd-cbcc-4f81-b83a-47ecc2c21abc", true);
+					var selectedSecurity = Portal.CurrentInstance.CreateItem(Constants.DocumentManagement.Objects.DocumentSecurityRelation.Guid, true);
 					foreach (var assignAccessInDocumentValue in setting.Values)
 					{
 						var key = assignAccessInDocumentValue.Key;

@@ -1633,7 +1633,7 @@ AND Activity_CreatedAsParticipant = 1 AND Activity_RecycleBin = 0";
                     modeData.SlaveAppointmentIDs.Add(attendee.UniqueId.Id);
                 }
 
-                var employeeCalendar = (CalendarView)this.CreateItem("e05c79e0-7ffb-422d-974f-39b1d6119ee9", false);
+                var employeeCalendar = (CalendarView)this.CreateItem(Constants.Organization.Objects.CalendarView.Guid, false);
                 employeeCalendar.InviationModeData = modeData;
                 employeeCalendar.ShowDialog();
             }

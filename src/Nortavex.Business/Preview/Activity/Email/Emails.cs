@@ -35,7 +35,7 @@ namespace Nortavex.Business.Preview.Activity.Email
         /// Business objects whose "new item" entries stay visible in the search result grid.
         /// </summary>
         private readonly ICollection<string> guids = new string[]
-            {"25f94278-a862-405c-81ef-c1c8c59659b6", "fd529cc4-4fe7-46d9-9ca0-84e4cac94d4d"};
+            {Constants.Activities.Objects.Email.Guid, Constants.Activities.Objects.Sms.Guid};
 
 
         protected override void OnControlEvent( Control sender, ControlEventArg e )
