@@ -9,7 +9,7 @@ namespace Nortavex.Connectivity.DataImport
     {
         public ActivitiesAppointmentsGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver): base(p, config, resolver, itemResolver)
         {
-            m_BOGUID = "7dd6f515-f455-4549-8a74-b4e4f8576d69";
+            m_BOGUID = Nortavex.Business.Constants.Activities.Objects.Appointment.Guid;
             m_RequiredFields.Add("Activity_DateStart");
             m_RequiredFields.Add("Activity_DateEnd");
         }

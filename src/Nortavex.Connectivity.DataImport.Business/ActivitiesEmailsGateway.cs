@@ -10,7 +10,7 @@ namespace Nortavex.Connectivity.DataImport
         public ActivitiesEmailsGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
             : base(p, config, resolver, itemResolver)
         {
-            m_BOGUID = "25f94278-a862-405c-81ef-c1c8c59659b6";
+            m_BOGUID = Nortavex.Business.Constants.Activities.Objects.Email.Guid;
             m_RequiredFields.Add("Activity_DateStart");
         }
     }

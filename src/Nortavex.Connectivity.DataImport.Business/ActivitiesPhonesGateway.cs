@@ -10,7 +10,7 @@ namespace Nortavex.Connectivity.DataImport
         public ActivitiesPhonesGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
             : base(p, config, resolver, itemResolver)
         {
-            m_BOGUID = "bb6f9add-944b-4594-9981-5a297a986902";
+            m_BOGUID = Nortavex.Business.Constants.Activities.Objects.TelephoneCall.Guid;
         }
     }
 }

@@ -10,7 +10,7 @@ namespace Nortavex.Connectivity.DataImport
         public ActivitiesTasksGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
             : base(p, config, resolver, itemResolver)
         {
-            m_BOGUID = "d0021790-25e9-4648-9ec2-884273394b9c";
+            m_BOGUID = Nortavex.Business.Constants.Activities.Objects.Task.Guid;
             m_RequiredFields.Add("Activity_DateStart");
         }
     }

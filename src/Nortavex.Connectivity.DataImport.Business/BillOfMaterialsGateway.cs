@@ -20,7 +20,7 @@ namespace Nortavex.Connectivity.DataImport
 		public BillOfMaterialsGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
 			: base(p, config, resolver, itemResolver)
 		{
-			m_BOGUID = "6547eb1b-205a-4049-bed4-16413fe25f28";
+			m_BOGUID = Nortavex.Business.Constants.Products.Objects.BillOfMaterials.Guid;
 			// The usual required-field check is replaced by the override below, which checks both
 			// the bill and its position object.
 			m_SkipRequiredFieldCheck = true;
@@ -47,7 +47,7 @@ namespace Nortavex.Connectivity.DataImport
 				&& !string.IsNullOrEmpty(value))
 			{
 				long placeholder = Convert.ToInt64(bItem.Properties["BillOfMaterialItem_Product_ID"].Value);
-				if (placeholder != 0 && string.Compare(m_Portal.Cache.GetItemBOGUID(placeholder), "6c0f577e-43c8-41a5-9e21-507dec6a7e98", true) != 0)
+				if (placeholder != 0 && string.Compare(m_Portal.Cache.GetItemBOGUID(placeholder), Nortavex.Business.Constants.Products.Objects.VariantProduct.Guid, true) != 0)
 					base.SetProperty(bItem, bItem.BusinessObject.PropertyInfos["BillOfMaterialItem_ProductVariant_ID"], value);
 			}
 		}

@@ -261,7 +261,7 @@ namespace Nortavex.Connectivity.DataImport
             prop.UserValidationRuleSQL = GetIdentifierSqlWhere(Tag.Guid, new[] { Constants.Accounts.Groups.Accounts.Guid });
 
             prop = this.Properties.Add("Runtime_Default_FirstContact_Dimension_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
-            prop.BrowseGUID = "12187e99-1500-47f0-a7b2-82b425bcb075";
+            prop.BrowseGUID = Constants.Accounts.Dimensions.FirstContact.Guid;
 
             prop = this.Properties.Add("Runtime_Default_Personnel_ID", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, true, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal, 0);
             prop.RequiresValue = true;

@@ -56,10 +56,10 @@ namespace Nortavex.Connectivity.DataImport
         private readonly string m_ContactRelationsGUID = "febf1cd4-396b-463f-8344-e0fde05e814e";
 
         // Account verification wizard
-        private readonly string m_AccountWizardGUID = "b09f9a60-3454-4c7e-8276-77fdb28b8f25";
+        private readonly string m_AccountWizardGUID = Nortavex.Business.Constants.Accounts.Objects.AccountWizard.Guid;
 
         // Contact verification wizard
-        private readonly string m_ContactWizardGUID = "d226fd58-e043-4506-ab47-cc6f30e44984";
+        private readonly string m_ContactWizardGUID = Nortavex.Business.Constants.Accounts.Objects.ContactWizard.Guid;
 
         // Execution persona role type identifier
         private long m_PersonnelRoletype_ID = 0;
@@ -894,7 +894,7 @@ VALUES (@1, {0}, {1})", m_FormatType, projectId), externalId);
                 string code = attCode.Value;
                 if (!String.IsNullOrEmpty(code))
                 {
-                    countryId = m_Portal.Cache.get_LookupItemID("549d7654-12aa-4cf0-8092-617f004ae4f2", code, "[{Dimension_Code}]");
+                    countryId = m_Portal.Cache.get_LookupItemID(Nortavex.Business.Constants.Common.Objects.Country.Guid, code, "[{Dimension_Code}]");
                 }
             }
             // The name lookup runs only when the code gave no country; it tries the current
@@ -904,10 +904,10 @@ VALUES (@1, {0}, {1})", m_FormatType, projectId), externalId);
                 string name = attName.Value;
                 if (!String.IsNullOrEmpty(name))
                 {
-                    countryId = m_Portal.Cache.get_LookupItemID("549d7654-12aa-4cf0-8092-617f004ae4f2", name, "[{Caption_Caption[{CurrentLanguage}]}]");
+                    countryId = m_Portal.Cache.get_LookupItemID(Nortavex.Business.Constants.Common.Objects.Country.Guid, name, "[{Caption_Caption[{CurrentLanguage}]}]");
                     if (countryId == 0)
                     {
-                        var query = "SELECT TOP 1 Caption_ID FROM terpCaptions WHERE Caption_BOID = " + m_Portal.GetItemIDbyGUID("549d7654-12aa-4cf0-8092-617f004ae4f2") + " AND " +
+                        var query = "SELECT TOP 1 Caption_ID FROM terpCaptions WHERE Caption_BOID = " + m_Portal.GetItemIDbyGUID(Nortavex.Business.Constants.Common.Objects.Country.Guid) + " AND " +
                                     BW2GlobalModule.CDBStr(name) + " IN (Caption_Caption01, Caption_Caption02, Caption_Caption03, Caption_Caption04, Caption_Caption05)";
                         Table table = m_Portal.GetTableNoCacheUpdate(query);
                         if (table.RowCount > 0)
@@ -1723,9 +1723,9 @@ VALUES (@1, {0}, {1})", m_FormatType, contactId), externalId);
                 }
                 else
                 {
-                    long languageItemId = m_Portal.Cache.get_LookupItemID("0c4ab787-2c1e-4a17-a708-9af64a2cb712", externalLanguageId, "[{Dimension_Code}]");
+                    long languageItemId = m_Portal.Cache.get_LookupItemID(Nortavex.Business.Constants.Common.Objects.Language.Guid, externalLanguageId, "[{Dimension_Code}]");
                     if (languageItemId == 0)
-                        languageItemId = m_Portal.Cache.get_LookupItemID("0c4ab787-2c1e-4a17-a708-9af64a2cb712", externalLanguageId, "[{Caption_Caption[{CurrentLanguage}]}]");
+                        languageItemId = m_Portal.Cache.get_LookupItemID(Nortavex.Business.Constants.Common.Objects.Language.Guid, externalLanguageId, "[{Caption_Caption[{CurrentLanguage}]}]");
                     if (languageItemId != 0)
                     {
                         result = m_Portal.Cache.GetItemText(languageItemId, "[{Dimension_Code}]");

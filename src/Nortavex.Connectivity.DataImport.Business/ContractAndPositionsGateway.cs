@@ -9,7 +9,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Sets the business object of the imported documents. This must run after the base
             // constructor, which does not set it.
-            m_BOGUID = "e90fcafb-d9c3-4dd9-b7ba-af73799dece6";
+            m_BOGUID = Nortavex.Business.Constants.Sales.Objects.Contract.Guid;
         }
     }
 }

@@ -16,7 +16,7 @@ namespace Nortavex.Connectivity.DataImport
 			// The same product import is used with this business object type, and the warehouse
 			// and charge or serial number fields are refused because an expense product does not
 			// use them.
-			base.m_BOGUID = "7ba8dc45-8087-4c72-95f0-41b8c641fcbe";
+			base.m_BOGUID = Nortavex.Business.Constants.Products.Objects.ExpenseProduct.Guid;
 			m_ProhibitedFields.AddRange(new string[] { "ProductVariant_WarehousePlaceManaged",
 																								"ProductVariant_WarehouseManaged",
 																								"ProductVariant_RequireChargeNumbers",

@@ -20,7 +20,7 @@ namespace Nortavex.Connectivity.DataImport
         public FinancialAccountsGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
             : base(p, config, resolver, itemResolver)
         {
-            m_BOGUID = "87aeda5d-8bc8-4eeb-aa12-5c2e18f9ba2b";
+            m_BOGUID = Nortavex.Business.Constants.Finance.Objects.FinancialAccount.Guid;
             m_RequiredFields.Add("FinancialAccount_Type_Dimension_ID");
             m_RequiredFields.Add("FinancialAccount_Currency_ID");
             m_RequiredFields.Add("FinancialAccount_Default_Taxcode_ID");
@@ -53,7 +53,7 @@ namespace Nortavex.Connectivity.DataImport
                 // points to it through a unique ID resolved at run time.
                 BusinessItem item = m_Portal.CreateItem("cb143c50-ef3d-4b04-aafa-86d00e311519", false);
                 item.Properties["ItemSecuritySetting_Item_ID"].Value = new ResolveID(bItem.UniqueId);
-                item.Properties["ItemSecuritySetting_Item_BOID"].Value = m_Portal.GetItemIDbyGUID("87aeda5d-8bc8-4eeb-aa12-5c2e18f9ba2b");
+                item.Properties["ItemSecuritySetting_Item_BOID"].Value = m_Portal.GetItemIDbyGUID(Nortavex.Business.Constants.Finance.Objects.FinancialAccount.Guid);
                 item.Properties["ItemSecuritySetting_Related_Item_ID"].Value = compID;
                 item.Properties["ItemSecuritySetting_CanWrite"].Value = true;
                 item.Properties["ItemSecuritySetting_CanDelete"].Value = true;

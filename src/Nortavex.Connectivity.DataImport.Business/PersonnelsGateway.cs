@@ -29,7 +29,7 @@ namespace Nortavex.Connectivity.DataImport
 			}
 			// Personnel business object; when no resolver is supplied, existing staff are matched
 			// by User_Code.
-			this.m_BOGUID = "704b5049-e657-4d8e-8328-d6d6e0141384";
+			this.m_BOGUID = Nortavex.Business.Constants.Organization.Objects.Employee.Guid;
 			if (itemResolver == null)
 			{
 				this.m_ItemResolver = new KeyFieldTableResolver(p, "User_Code");
@@ -114,7 +114,7 @@ namespace Nortavex.Connectivity.DataImport
 
 		private void CreateEmailAccount(string email, BusinessItem bPerson, bool defaultEmail, DBScript dbs)
 		{
-			BusinessItem bEmailAccount = m_Portal.CreateItem("63a64d54-52a0-4ef5-b103-4f155d84e205", true);
+			BusinessItem bEmailAccount = m_Portal.CreateItem(Nortavex.Business.Constants.Activities.Objects.EmailAccount.Guid, true);
 			// For a person not yet saved, the owner link is a ResolveID on the person's unique id,
 			// resolved when the script runs.
 			if (bPerson.ID == 0)

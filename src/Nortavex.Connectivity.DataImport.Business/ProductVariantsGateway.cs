@@ -26,7 +26,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Business object GUID of the product variant; the parent variant product GUID is held
             // separately in m_VariantProductGUID.
-            m_BOGUID    = "1d825345-757b-4da8-8c50-751924548817";
+            m_BOGUID    = Nortavex.Business.Constants.Products.Objects.Variant.Guid;
 
             // Without a caller-supplied resolver, existing variants are matched by
             // ProductVariant_Code alone.
@@ -231,6 +231,6 @@ namespace Nortavex.Connectivity.DataImport
         private VariantProductsGateway  m_VariantProduct;
 
         private string          m_KeyValue              = "";
-        private string          m_VariantProductGUID    = "6c0f577e-43c8-41a5-9e21-507dec6a7e98";
+        private string          m_VariantProductGUID    = Nortavex.Business.Constants.Products.Objects.VariantProduct.Guid;
     }
 }

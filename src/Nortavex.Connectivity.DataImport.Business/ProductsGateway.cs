@@ -16,7 +16,7 @@ namespace Nortavex.Connectivity.DataImport
 		{
 			// Identifies the business object type imported by this gateway; derived gateways
 			// overwrite it.
-			base.m_BOGUID = "c52594a8-78a0-48d2-b489-ab7290013dfa";
+			base.m_BOGUID = Nortavex.Business.Constants.Products.Objects.Product.Guid;
 
 			// Without a configured item resolver, products are matched by Product_Code alone.
 			if (itemResolver == null)

@@ -22,7 +22,7 @@ namespace Nortavex.Connectivity.DataImport
             : base(p, config, resolver, itemResolver)
         {
             // Identifies the project business object this gateway creates and updates.
-            m_BOGUID = "1168418a-e266-4552-8a26-d078a2a70027";
+            m_BOGUID = Nortavex.Business.Constants.Projects.Objects.Project.Guid;
 
             // Without a configured resolver, existing projects are matched on their project code.
             if (itemResolver == null)

@@ -9,7 +9,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Sets the business object of the imported documents. This must run after the base
             // constructor, which does not set it.
-            m_BOGUID = "f7bb890d-c2eb-4867-8e9f-09c36a11419e";
+            m_BOGUID = Nortavex.Business.Constants.Sales.Objects.CreditNote.Guid;
         }
     }
 }

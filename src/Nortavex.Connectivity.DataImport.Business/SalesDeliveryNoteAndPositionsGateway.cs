@@ -9,7 +9,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Sets the business object of the imported documents. This must run after the base
             // constructor, which does not set it.
-            m_BOGUID = "4bf5a123-8cee-46fa-b135-6c2ea558c3fc";
+            m_BOGUID = Nortavex.Business.Constants.Sales.Objects.DeliveryNote.Guid;
         }
     }
 }

@@ -60,7 +60,7 @@ namespace Nortavex.Connectivity.DataImport
                 {
                     long productID = Convert.ToInt64(bItem.Properties["SalesDocumentItem_Product_ID"].Value);
                     if (productID != 0 &&
-                        string.Compare(m_Portal.Cache.GetItemBOGUID(productID), "6c0f577e-43c8-41a5-9e21-507dec6a7e98", true) != 0)
+                        string.Compare(m_Portal.Cache.GetItemBOGUID(productID), Nortavex.Business.Constants.Products.Objects.VariantProduct.Guid, true) != 0)
                     {
                         bItem.Properties["SalesDocumentItem_ProductVariant_ID"].Value = productID;
                     }

@@ -9,7 +9,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Sets the business object of the imported documents. This must run after the base
             // constructor, which does not set it.
-            m_BOGUID = "7265cc81-e817-4790-a3eb-3a7a048498ce";
+            m_BOGUID = Nortavex.Business.Constants.Sales.Objects.Invoice.Guid;
         }
     }
 }

@@ -20,7 +20,7 @@ namespace Nortavex.Connectivity.DataImport
         public SalesOffersGateway(OblaTec.BW2Browser.Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
             : base(p, config, resolver, itemResolver)
         {
-            m_BOGUID = "eb55afa4-b8e9-4e7f-904a-01f8ed52baed";
+            m_BOGUID = Nortavex.Business.Constants.Sales.Objects.Quote.Guid;
         }
 
         protected override void ImportItems(XDocument XMLData)

@@ -9,7 +9,7 @@ namespace Nortavex.Connectivity.DataImport
         {
             // Sets the business object of the imported documents. This must run after the base
             // constructor, which does not set it.
-            m_BOGUID = "1acef6e3-dc4c-4fc3-8789-a2896089b74d";
+            m_BOGUID = Nortavex.Business.Constants.Sales.Objects.Order.Guid;
         }
     }
 }

@@ -16,7 +16,7 @@ namespace Nortavex.Connectivity.DataImport
 			// The same product import is used with this business object type, and the warehouse
 			// and charge or serial number fields are refused because a service product does not
 			// use them.
-			base.m_BOGUID = "911abd4b-1aef-4adc-946a-ce0ad6e44b18";
+			base.m_BOGUID = Nortavex.Business.Constants.Products.Objects.ServiceProduct.Guid;
 			m_ProhibitedFields.AddRange(new string[] { "ProductVariant_WarehousePlaceManaged",
 																								"ProductVariant_WarehouseManaged",
 																								"ProductVariant_RequireChargeNumbers",

@@ -23,7 +23,7 @@ namespace Nortavex.Connectivity.DataImport
         public VariantProductsGateway(Portal p, DataImportConfig config, IGatewayResolver resolver, KeyFieldResolver itemResolver)
             : base(p, config, resolver, itemResolver)
         {
-            m_BOGUID    = "6c0f577e-43c8-41a5-9e21-507dec6a7e98";
+            m_BOGUID    = Nortavex.Business.Constants.Products.Objects.VariantProduct.Guid;
 
             if (itemResolver == null)
             {

@@ -32,7 +32,7 @@ namespace Nortavex.Connectivity.DataImport
                 throw new ArgumentException("Unsupported create/update option. Supported: Create Data");
             }
 
-            m_BOGUID = "ac8193bb-3f2e-4c0d-b046-376cefe43d85";
+            m_BOGUID = Nortavex.Business.Constants.Warehouse.Objects.WarehouseItem.Guid;
 
             // GenerateArrivals is optional in the gateway config; when it is missing, stock items
             // are written directly.
@@ -104,7 +104,7 @@ namespace Nortavex.Connectivity.DataImport
 				bItem.Properties[dateInPropertyName].Value = DateTime.Today;
 
 				var cmStatusDimensionPropertyName = "WarehousePlaceItem_Status_Dimension_ID";
-				bItem.Properties[cmStatusDimensionPropertyName].Value = m_Portal.GetItemIDbyGUID("a5ae5899-5495-4934-9618-51565742b1b8");
+				bItem.Properties[cmStatusDimensionPropertyName].Value = m_Portal.GetItemIDbyGUID(Nortavex.Business.Constants.Warehouse.Dimensions.WarehouseItemStatusAvailable.Guid);
 
 				base.ImportItem(bItem, values, dbs);
 			}
