@@ -139,8 +139,7 @@ namespace Nortavex.Prime.AdminConsole.Controllers.Home
             if (info.Version.IsEmpty() && !portalConnection.User.IsEmpty() && !portalConnection.Password.IsEmpty())
                 info.Version = await Task.Run(() =>
                 {
-                    var version = GetVersionInAppDomain();
-                    return version;
+                    return GetVersionInAppDomain();
                 });
 
             model.CurrentVersion = info.Version;
@@ -173,8 +172,7 @@ namespace Nortavex.Prime.AdminConsole.Controllers.Home
 
                 version = await Task.Run(() =>
                 {
-                    var assemblyName = GetVersionInAppDomain();
-                    return assemblyName;
+                    return GetVersionInAppDomain();
                 });
             }
 
