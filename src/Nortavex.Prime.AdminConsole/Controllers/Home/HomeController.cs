@@ -154,8 +154,8 @@ namespace Nortavex.Prime.AdminConsole.Controllers.Home
             Settings.Default.User = model.User;
             Settings.Default.Save();
 
-            var assemblyList = Assembly.GetExecutingAssembly();
-            var assemblyInfo = FileVersionInfo.GetVersionInfo(assemblyList.Location);
+            var assembly = Assembly.GetExecutingAssembly();
+            var assemblyInfo = FileVersionInfo.GetVersionInfo(assembly.Location);
 
             var newUpdaterVersion = await newVersionProvider.GetNewVersionForPrimeUpdater(assemblyInfo.FileVersion);
             model.HasNewVersionForUpdater = !newUpdaterVersion.IsEmpty();
@@ -273,14 +273,14 @@ namespace Nortavex.Prime.AdminConsole.Controllers.Home
 
         private async Task About()
         {
-            var assemblyList = Assembly.GetExecutingAssembly();
+            var assembly = Assembly.GetExecutingAssembly();
             using (var view = ViewFactory.GetView<IAboutView>())
             {
                 var model = new AboutModel
                 {
-                    Version = assemblyList.GetName().Version.ToString(),
-                    Copyright = GetAttributeValue<AssemblyCopyrightAttribute>(assemblyList, a => a.Copyright),
-                    Built = System.IO.File.GetLastWriteTime(assemblyList.Location).ToLongDateString()
+                    Version = assembly.GetName().Version.ToString(),
+                    Copyright = GetAttributeValue<AssemblyCopyrightAttribute>(assembly, a => a.Copyright),
+                    Built = System.IO.File.GetLastWriteTime(assembly.Location).ToLongDateString()
                 };
 
                 view.Init(model);
