@@ -389,9 +389,9 @@ namespace Nortavex.Business.Projects.Disposition
 		/// </summary>
 		private void GenerateForest(List<TaskInfo> taskList)
 		{
-			var smk = taskList.FindAll(x => x.ParentTaskId == 0); // Всички корени с ID-та
+			var rootTasks = taskList.FindAll(x => x.ParentTaskId == 0); // Всички корени с ID-та
 			List<TreeNode> roots = new List<TreeNode>();
-			foreach (var item in smk)
+			foreach (var item in rootTasks)
 			{
 				roots.Add(m_ForestSubTasks.InsertRoot(item));
 			} // Добавя ги в структурата - Корен
@@ -413,9 +413,9 @@ namespace Nortavex.Business.Projects.Disposition
 				}
 				roots = rootChildren;
 			}
-			smk = leaves.FindAll(x => x.DependsUponTaskId == 0); // Търсим кои от децата не зависят от задача от друго дърво(Насочени ациклични графи)
+			rootTasks = leaves.FindAll(x => x.DependsUponTaskId == 0); // Търсим кои от децата не зависят от задача от друго дърво(Насочени ациклични графи)
 			roots = new List<TreeNode>();
-			foreach (var item in smk)
+			foreach (var item in rootTasks)
 			{
 				roots.Add(m_ForestDepTasks.InsertRoot(item)); // Добавяме ги в структурата като Корен
 			}
