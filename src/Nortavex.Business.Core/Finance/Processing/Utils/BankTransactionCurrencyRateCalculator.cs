@@ -38,7 +38,7 @@ namespace Nortavex.Business.Finance.Processing.Utils
                 // The transaction rate is chained through the account currency. For example, a
                 // cross rate of 1.1 and a transaction rate of 0.9 give 0.99, rounded to 9
                 // decimals.
-                return Math.Round(currencyCalculator.GetCrossRate(bankTransaction.BankAccount.CurrencyId, companyCurrencyId, bankTransaction.BankAccount.CompanyId, transactionDateTime) * bankTransaction.ExchangeRate, 9);
+                return Math.Round(currencyCalculator.GetCrossRate(bankTransaction.BankAccount.CurrencyId, companyCurrencyId, bankTransaction.BankAccount.CompanyId, transactionDateTime) * bankTransaction.ExchangeRate, Currency.ExchangeRateDecimalPlaces);
             }
         }
 
