@@ -66,7 +66,7 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022
                         // Init can throw for a parser that passed IsSuitable, which stops the loop
                         // with a format error.
                         parser.Init(xmlData);
-                        qualifiedParsers.Add((IAccountStatement)parser);
+                        qualifiedParsers.Add(parser);
                     }
                 }
             }

@@ -185,12 +185,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
 
             if (reportEntry.BookgDt != null)
             {
-                result.BookingDate = (System.DateTime)reportEntry.BookgDt.Item;
+                result.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                result.ValueDate = (System.DateTime)reportEntry.ValDt.Item;
+                result.ValueDate = reportEntry.ValDt.Item;
             }
 
             LoadTransactionAmountAndCurrencyData(transaction, reportEntry, result);
@@ -488,12 +488,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
 
             if (reportEntry.BookgDt != null)
             {
-                result.BookingDate = (System.DateTime)reportEntry.BookgDt.Item;
+                result.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                result.ValueDate = (System.DateTime)reportEntry.ValDt.Item;
+                result.ValueDate = reportEntry.ValDt.Item;
             }
 
             LoadBatchAmountAndCurrencyData(reportEntry, result);
@@ -527,12 +527,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
 
             if (reportEntry.BookgDt != null)
             {
-                result.BookingDate = (System.DateTime)reportEntry.BookgDt.Item;
+                result.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                result.ValueDate = (System.DateTime)reportEntry.ValDt.Item;
+                result.ValueDate = reportEntry.ValDt.Item;
             }
 
             // Charges are assumed to be in account currency, so the rate is fixed at 1; without an

@@ -47,7 +47,7 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
             AccountStatementData resultData = new AccountStatementData
             {
                 Id = document.BkToCstmrDbtCdtNtfctn.GrpHdr.MsgId,
-                Date = (DateTime)document.BkToCstmrDbtCdtNtfctn.GrpHdr.CreDtTm,
+                Date = document.BkToCstmrDbtCdtNtfctn.GrpHdr.CreDtTm,
                 Type = PaymentStatementType.Camt054
             };
             // Only the first notification supplies the account IBAN and total; the IBAN is set
@@ -180,12 +180,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
 
             if (reportEntry.BookgDt != null)
             {
-                resultRow.BookingDate = (DateTime)reportEntry.BookgDt.Item;
+                resultRow.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                resultRow.ValueDate = (DateTime)reportEntry.ValDt.Item;
+                resultRow.ValueDate = reportEntry.ValDt.Item;
             }
 
             LoadTransactionAmountAndCurrencyData(transaction, reportEntry, resultRow);
@@ -502,12 +502,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
 
             if (reportEntry.BookgDt != null)
             {
-                resultData.BookingDate = (DateTime)reportEntry.BookgDt.Item;
+                resultData.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                resultData.ValueDate = (DateTime)reportEntry.ValDt.Item;
+                resultData.ValueDate = reportEntry.ValDt.Item;
             }
 
             LoadBatchAmountAndCurrencyData(reportEntry, resultData);
@@ -540,12 +540,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
 
             if (reportEntry.BookgDt != null)
             {
-                resultRow.BookingDate = (DateTime)reportEntry.BookgDt.Item;
+                resultRow.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                resultRow.ValueDate = (DateTime)reportEntry.ValDt.Item;
+                resultRow.ValueDate = reportEntry.ValDt.Item;
             }
 
             // Charges are treated as account-currency amounts with rate 1; when the charge has no
@@ -669,7 +669,7 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
             // gives null.
             return sri.AddtlRmtInf != null && sri.AddtlRmtInf.Length != 0
                 ? string.Join(" ", sri.AddtlRmtInf)
-                : null as string;
+                : null;
         }
     }
 }

@@ -196,12 +196,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V04
 
             if (reportEntry.BookgDt != null)
             {
-                resultRow.BookingDate = (DateTime)reportEntry.BookgDt.Item;
+                resultRow.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                resultRow.ValueDate = (DateTime)reportEntry.ValDt.Item;
+                resultRow.ValueDate = reportEntry.ValDt.Item;
             }
 
             LoadTransactionAmountAndCurrencyData(transaction, reportEntry, resultRow);
@@ -511,12 +511,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V04
 
             if (reportEntry.BookgDt != null)
             {
-                resultBatch.BookingDate = (DateTime)reportEntry.BookgDt.Item;
+                resultBatch.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                resultBatch.ValueDate = (DateTime)reportEntry.ValDt.Item;
+                resultBatch.ValueDate = reportEntry.ValDt.Item;
             }
 
             LoadBatchAmountAndCurrencyData(reportEntry, resultBatch);
@@ -547,12 +547,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V04
 
             if (reportEntry.BookgDt != null)
             {
-                resultRow.BookingDate = (DateTime)reportEntry.BookgDt.Item;
+                resultRow.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                resultRow.ValueDate = (DateTime)reportEntry.ValDt.Item;
+                resultRow.ValueDate = reportEntry.ValDt.Item;
             }
 
             // Charges are taken to be in the account currency, with rate 1 and equal amounts.

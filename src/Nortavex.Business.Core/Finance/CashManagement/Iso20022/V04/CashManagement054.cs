@@ -186,12 +186,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V04
 
             if (reportEntry.BookgDt != null)
             {
-                resultRow.BookingDate = (DateTime) reportEntry.BookgDt.Item;
+                resultRow.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                resultRow.ValueDate = (DateTime) reportEntry.ValDt.Item;
+                resultRow.ValueDate = reportEntry.ValDt.Item;
             }
 
             this.LoadTransactionAmountAndCurrencyData(transaction, reportEntry, resultRow);
@@ -460,12 +460,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V04
 
             if (reportEntry.BookgDt != null)
             {
-                resultBatch.BookingDate = (DateTime)reportEntry.BookgDt.Item;
+                resultBatch.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                resultBatch.ValueDate = (DateTime)reportEntry.ValDt.Item;
+                resultBatch.ValueDate = reportEntry.ValDt.Item;
             }
 
             this.LoadBatchAmountAndCurrencyData(reportEntry, resultBatch);
@@ -497,12 +497,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V04
 
             if (reportEntry.BookgDt != null)
             {
-                resultRow.BookingDate = (DateTime)reportEntry.BookgDt.Item;
+                resultRow.BookingDate = reportEntry.BookgDt.Item;
             }
 
             if (reportEntry.ValDt != null)
             {
-                resultRow.ValueDate = (DateTime)reportEntry.ValDt.Item;
+                resultRow.ValueDate = reportEntry.ValDt.Item;
             }
 
             // Charges are assumed to be in their own currency with rate 1; without an amount,
