@@ -260,7 +260,7 @@ namespace Nortavex.Business.MathEvaluator
                     decimal sum = 0;
                     for (int i = 0; i < parameterValues.Length; i++)
                         sum += parameterValues[i];
-                    retVal = (decimal)sum;
+                    retVal = sum;
                     break;
 
                 case "ABS":
@@ -288,7 +288,7 @@ namespace Nortavex.Business.MathEvaluator
                             // The selector may be an alias that FieldMappings translates into a
                             // real column name before the column check.
                             if (FieldMappings.ContainsKey(fieldSelector))
-                                fieldSelector = (string)FieldMappings[fieldSelector];
+                                fieldSelector = FieldMappings[fieldSelector];
                             needNewQuery = !dataTable.Columns[fieldSelector];
                         }
 

@@ -956,7 +956,7 @@ ON tCurrent.ItemWorkCalendar_Item_ID = tNext.ItemWorkCalendar_Item_ID AND tCurre
                 {
                     if (calendar.Id == calendarId)
                     {
-                        AddWorkCalendarException((WorkCalendar)calendar, exceptionId, exceptionBoid, start, end, name);
+                        AddWorkCalendarException(calendar, exceptionId, exceptionBoid, start, end, name);
                     }
                 }
             }
