@@ -60,7 +60,7 @@ namespace Nortavex.Business.eBilling
         public static byte[] GetInvoiceReport(long invoiceId)
         {
             byte[] rs = null;
-            OblaTec.BW2Browser.BusinessObjects.BusinessItem biInvoice = (OblaTec.BW2Browser.BusinessObjects.BusinessItem)OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(invoiceId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
+            OblaTec.BW2Browser.BusinessObjects.BusinessItem biInvoice = OblaTec.BW2Browser.Portal.CurrentInstance.OpenItem(invoiceId, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.Normal);
             try
             {
                 string reportId = OblaTec.BW2Browser.Portal.CurrentInstance.GetItemGUIDbyID(((OblaTec.BusinessSuite.Sales.Documents.Invoice)biInvoice).GetDefaultReportID());
