@@ -887,8 +887,7 @@ namespace Nortavex.Business
             }
 
             /// <summary>
-            /// Control names of the sales target layouts (value = name, as the fields above; the
-            /// layouts are not in the tree).
+            /// Control names of the sales target layouts (value = name, as the fields above).
             /// </summary>
             public static class Controls
             {
