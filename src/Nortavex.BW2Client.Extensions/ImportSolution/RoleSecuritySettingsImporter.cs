@@ -54,10 +54,10 @@ namespace Nortavex.BW2Client.Extensions.ImportSolution
             }).ToList();
             // The SQL reads this XML through the path ArrayOfRoleSecurityData/RoleSecurityData, so
             // renaming the data type or its properties breaks the import.
-            var source2 = XmlSerializationExtensions.Serialize(data, true);
+            var xmlData = XmlSerializationExtensions.Serialize(data, true);
             // SQL Server refuses a utf-8 declaration in the Unicode literal N'{0}', so the XML goes
             // in without its declaration.
-            source2 = source2.Substring(source2.IndexOf("?>") + 2);
+            xmlData = xmlData.Substring(xmlData.IndexOf("?>") + 2);
 
             // Order matters: the first merge only adds tbw2Items rows for pairs that have no
             // settings row yet, and its output appends them to #TargetTable so the update step
@@ -268,7 +268,7 @@ where IsDeleted = 0";
 
             // The result set "item" lists the IDs that were kept or added; the next line writes a
             // mutation for each of those IDs.
-            script.AddSelect("item", string.Format(template, source2?.Replace("'", "''"), solutionGuid?.Replace("'", "''"), sessionId, bOId));
+            script.AddSelect("item", string.Format(template, xmlData?.Replace("'", "''"), solutionGuid?.Replace("'", "''"), sessionId, bOId));
             script.AddWriteMutation("[{ForEach.ResultSet.item.Item_ID}]", bOId);
         }
     }

@@ -134,12 +134,12 @@ public class BusinessItemTextService : IBusinessItemTextService
 		}
 		// Only ids the cache did not answer are sent to the database; ids found nowhere are absent
 		// from the result, not mapped to their id text.
-		List<long> list = ids.Except(dictionary.Keys).ToList();
-		if (list.Any())
+		List<long> missingIds = ids.Except(dictionary.Keys).ToList();
+		if (missingIds.Any())
 		{
-			foreach (KeyValuePair<long, string> item2 in GetFromItemCacheTable(list, cacheFormat, currentLanguageNumber))
+			foreach (KeyValuePair<long, string> entry in GetFromItemCacheTable(missingIds, cacheFormat, currentLanguageNumber))
 			{
-				dictionary[item2.Key] = item2.Value;
+				dictionary[entry.Key] = entry.Value;
 			}
 		}
 		return dictionary;
@@ -191,20 +191,20 @@ public class BusinessItemTextService : IBusinessItemTextService
 		// like "_07", can be matched by the placeholder pattern.
 		format = format.Replace("[{currentlanguage}]", languageNumber.ToString("00"), StringComparison.InvariantCultureIgnoreCase);
 		MatchCollection matchCollection = formatPlaceholderPattern.Matches(format);
-		List<string> list = new List<string>();
+		List<string> fieldNames = new List<string>();
 		foreach (Match item in matchCollection)
 		{
 			if (item.Groups.Count != 0)
 			{
-				list.Add(item.Groups[item.Groups.Count - 1].Value);
+				fieldNames.Add(item.Groups[item.Groups.Count - 1].Value);
 			}
 		}
 		// Only names with a table prefix before the first underscore are kept, and "stream_"
 		// fields are excluded; with none left the format comes back unchanged.
-		list = list.Where((string fieldName) => !string.IsNullOrEmpty(fieldName)).Where((string fieldName) => fieldName.IndexOf('_') > 0).Where((string fieldName) => !fieldName.StartsWith("stream_", StringComparison.InvariantCultureIgnoreCase))
+		fieldNames = fieldNames.Where((string fieldName) => !string.IsNullOrEmpty(fieldName)).Where((string fieldName) => fieldName.IndexOf('_') > 0).Where((string fieldName) => !fieldName.StartsWith("stream_", StringComparison.InvariantCultureIgnoreCase))
 			.Distinct()
 			.ToList();
-		if (!list.Any())
+		if (!fieldNames.Any())
 		{
 			return format;
 		}
@@ -212,23 +212,23 @@ public class BusinessItemTextService : IBusinessItemTextService
 		{
 			// Each distinct prefix, e.g. "Customer_" from "Customer_Name", is mapped to its table;
 			// the first table is the base and the others join on prefix + "ID".
-			List<(string Prefix, string Table)> source = (from tablePrefix in list.Select((string fieldName) => fieldName.Substring(0, fieldName.IndexOf('_') + 1)).Distinct()
+			List<(string Prefix, string Table)> prefixesAndTables = (from tablePrefix in fieldNames.Select((string fieldName) => fieldName.Substring(0, fieldName.IndexOf('_') + 1)).Distinct()
 				select GetPrefixAndTable(tablePrefix)).ToList();
-			var (text, table) = source.First();
-			string text2 = "SELECT " + string.Join(", ", list) + "\r\nFROM " + table;
-			foreach (var (prefix, table2) in source.Skip(1))
+			var (basePrefix, baseTable) = prefixesAndTables.First();
+			string sql = "SELECT " + string.Join(", ", fieldNames) + "\r\nFROM " + baseTable;
+			foreach (var (prefix, joinTable) in prefixesAndTables.Skip(1))
 			{
-				text2 = text2 + "\r\nJOIN " + table2 + " ON " + table + "." + text + "ID = " + table2 + "." + prefix + "ID";
+				sql = sql + "\r\nJOIN " + joinTable + " ON " + baseTable + "." + basePrefix + "ID = " + joinTable + "." + prefix + "ID";
 			}
-			text2 += $"\r\nWHERE {text}ID = {id}";
-			Table table3 = portal.GetTable(text2);
+			sql += $"\r\nWHERE {basePrefix}ID = {id}";
+			Table result = portal.GetTable(sql);
 			// Placeholders are filled only when exactly one row comes back; otherwise the format
 			// is returned with placeholders intact, which the caller treats as failure.
-			if (table3.RowCount == 1)
+			if (result.RowCount == 1)
 			{
-				for (int i = 0; i < table3.Columns.Count; i++)
+				for (int i = 0; i < result.Columns.Count; i++)
 				{
-					format = format.Replace("[{" + table3.Columns.get_Column(i).Name.ToLower(System.Globalization.CultureInfo.InvariantCulture) + "}]", table3.GetValueAsString(0, i), StringComparison.InvariantCultureIgnoreCase);
+					format = format.Replace("[{" + result.Columns.get_Column(i).Name.ToLower(System.Globalization.CultureInfo.InvariantCulture) + "}]", result.GetValueAsString(0, i), StringComparison.InvariantCultureIgnoreCase);
 				}
 			}
 		}
