@@ -371,10 +371,10 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             BusinessItem.Properties["Document_SerialLetter_Data"].ManagedValue = null;
             // The local checkout file name comes from the display file name and the document Guid.
             var fileObject = new FileObject(portal, DisplayFilename, Guid.ToString());
-            var serliaLetterPropertyInfo = BusinessItem.Properties["Document_SerialLetter_Data"];
+            var serialLetterPropertyInfo = BusinessItem.Properties["Document_SerialLetter_Data"];
             var jsonResult = await serialLetterDocumentService.Value
                 .GetCreatedDocumentInfosAsync(Id, fileObject.GetLocalCheckoutFileName()).ConfigureAwait(false);
-            serliaLetterPropertyInfo.ManagedValue = jsonResult;
+            serialLetterPropertyInfo.ManagedValue = jsonResult;
         }
 
         public bool IsSerialLetter()
