@@ -19,12 +19,12 @@ public class AddPropertyToCacheStep : IBusinessObjectCustomizationStep, ICustomi
 	{
 		// CachedProperties is a semicolon-separated list; e.g. "A;B" becomes "A;B;C", and an empty
 		// value becomes just "C".
-		string text = ((BusinessItem)businessObject).Properties["CachedProperties"].ValueAsString;
-		if (!string.IsNullOrEmpty(text))
+		string cachedProperties = ((BusinessItem)businessObject).Properties["CachedProperties"].ValueAsString;
+		if (!string.IsNullOrEmpty(cachedProperties))
 		{
-			text += ";";
+			cachedProperties += ";";
 		}
-		((BusinessItem)businessObject).Properties["CachedProperties"].Value = text + propertyName;
+		((BusinessItem)businessObject).Properties["CachedProperties"].Value = cachedProperties + propertyName;
 	}
 
 	public bool CanApply(BusinessObjectBase businessObject)

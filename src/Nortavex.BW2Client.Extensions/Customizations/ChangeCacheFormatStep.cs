@@ -87,8 +87,8 @@ public class ChangeCacheFormatStep : IBusinessObjectCustomizationStep, ICustomiz
 				{
 					businessItem.Properties[propertyValue.PropertyName].ManagedValue = propertyValue.PropertyValue;
 				}
-				string b = businessItem.ReplaceSQL(actualFormatString, false, null, false);
-				if (!string.Equals(expectedResult, b, StringComparison.InvariantCulture))
+				string result = businessItem.ReplaceSQL(actualFormatString, false, null, false);
+				if (!string.Equals(expectedResult, result, StringComparison.InvariantCulture))
 				{
 					return false;
 				}
