@@ -323,9 +323,9 @@ namespace Nortavex.FullTextSearch
             {
                 // The cache lookups throw for an id whose item has been deleted, which is why the
                 // fallback returns only the number.
-                string c = portal.Cache.GetItemGuid(boid);
-                string d = portal.Cache.GetItemTextMedium(boid);
-                return boid + ", " + c + ", " + d;
+                string guid = portal.Cache.GetItemGuid(boid);
+                string description = portal.Cache.GetItemTextMedium(boid);
+                return boid + ", " + guid + ", " + description;
             }
             catch (Exception)
             {
