@@ -62,7 +62,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop
 
             var table = p.GetTableNoCacheUpdate(sb.ToString());
 
-            var result = (long)0;
+            long result = 0;
             if (table.RowCount > 0)
             {
                 var deletedStatusId = OblaTec.BusinessSuite.SalesPurchaseBase.DocumentEditStatus.ID.Deleted;

@@ -22,7 +22,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
         {
             // Convert.ToString maps null to an empty string, so the null branch in SetValue is
             // only reached by direct callers.
-            var value = (string)Convert.ToString(table.GetValue(index, PrimeName));
+            var value = Convert.ToString(table.GetValue(index, PrimeName));
             SetValue(value, data);
         }
 

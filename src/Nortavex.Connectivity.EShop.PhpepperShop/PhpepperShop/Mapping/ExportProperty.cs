@@ -18,7 +18,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Mapping
 
         public override void Execute(Table table, int index, IShopData data, ExecutionContext context)
         {
-            var value = (object)table.GetValue(index, PrimeName);
+            var value = table.GetValue(index, PrimeName);
             SetValue(value, data);
         }
 
