@@ -72,7 +72,7 @@ namespace Nortavex.Workflows
 
                             break;
                         case "QueryHideNewItemMember":
-                            TreeGrid.QueryHideNewItemMember argH = (TreeGrid.QueryHideNewItemMember)(object)e;
+                            TreeGrid.QueryHideNewItemMember argH = (TreeGrid.QueryHideNewItemMember)e;
 
                             // New selectors need this definition's ID as their related item, so
                             // the button is hidden until the definition is saved.
