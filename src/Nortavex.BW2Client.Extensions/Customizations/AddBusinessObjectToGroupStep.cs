@@ -28,9 +28,9 @@ public class AddBusinessObjectToGroupStep : IBusinessObjectCustomizationStep, IC
 
 	public bool CanApply(BusinessObjectBase businessObject)
 	{
-		if (((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(businessObjectGroupId))
+		if (businessObject.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(businessObjectGroupId))
 		{
-			return string.Equals(((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Code, businessObjectGroupCode, System.StringComparison.CurrentCultureIgnoreCase);
+			return string.Equals(businessObject.Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Code, businessObjectGroupCode, System.StringComparison.CurrentCultureIgnoreCase);
 		}
 		return false;
 	}
@@ -39,7 +39,7 @@ public class AddBusinessObjectToGroupStep : IBusinessObjectCustomizationStep, IC
 	{
 		// Indexes the group without an Exists check, so it throws if the group id is gone; call
 		// after CanApply.
-		return ((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Members().Any((BusinessObjectInfo x) => x.ID == Id);
+		return businessObject.Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Members().Any((BusinessObjectInfo x) => x.ID == Id);
 	}
 
 	public override string ToString()

@@ -19,19 +19,19 @@ public class AddPropertyToCacheStep : IBusinessObjectCustomizationStep, ICustomi
 	{
 		// CachedProperties is a semicolon-separated list; e.g. "A;B" becomes "A;B;C", and an empty
 		// value becomes just "C".
-		string cachedProperties = ((BusinessItem)businessObject).Properties["CachedProperties"].ValueAsString;
+		string cachedProperties = businessObject.Properties["CachedProperties"].ValueAsString;
 		if (!string.IsNullOrEmpty(cachedProperties))
 		{
 			cachedProperties += ";";
 		}
-		((BusinessItem)businessObject).Properties["CachedProperties"].Value = cachedProperties + propertyName;
+		businessObject.Properties["CachedProperties"].Value = cachedProperties + propertyName;
 	}
 
 	public bool CanApply(BusinessObjectBase businessObject)
 	{
 		// Caching a property is allowed only when the object tracks mutations with Version,
 		// Mutation or Historize.
-		TrackMutationType trackMutationType = (TrackMutationType)(byte)((BusinessItem)businessObject).Properties["TrackMutations"].ValueAsInt32;
+		TrackMutationType trackMutationType = (TrackMutationType)(byte)businessObject.Properties["TrackMutations"].ValueAsInt32;
 		if (businessObject.PropertyExists(propertyName))
 		{
 			if (trackMutationType != TrackMutationType.Historize && trackMutationType != TrackMutationType.Version)
@@ -47,9 +47,9 @@ public class AddPropertyToCacheStep : IBusinessObjectCustomizationStep, ICustomi
 	{
 		// Applied means the cache already exposes a field index for the property, not only that
 		// the property list was edited.
-		if (((BusinessItem)businessObject).Portal.Cache.IsCached(((BusinessItem)businessObject).GUID))
+		if (businessObject.Portal.Cache.IsCached(businessObject.GUID))
 		{
-			return ((BusinessItem)businessObject).Portal.Cache.GetCacheFieldIndex(((BusinessItem)businessObject).ID, propertyName) >= 0;
+			return businessObject.Portal.Cache.GetCacheFieldIndex(businessObject.ID, propertyName) >= 0;
 		}
 		return false;
 	}

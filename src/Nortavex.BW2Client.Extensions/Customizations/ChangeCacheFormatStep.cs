@@ -59,7 +59,7 @@ public class ChangeCacheFormatStep : IBusinessObjectCustomizationStep, ICustomiz
 
 	public void Apply(BusinessObjectBase businessObject)
 	{
-		((BusinessItem)businessObject).Properties[businessObjectPropertyName].Value = formatString;
+		businessObject.Properties[businessObjectPropertyName].Value = formatString;
 	}
 
 	public bool CanApply(BusinessObjectBase businessObject)
@@ -71,7 +71,7 @@ public class ChangeCacheFormatStep : IBusinessObjectCustomizationStep, ICustomiz
 	{
 		// A fresh item is created so the check reads stored settings rather than this instance's
 		// unsaved edits; it is always closed in finally.
-		BusinessItem businessItem = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, true);
+		BusinessItem businessItem = businessObject.Portal.CreateItem(businessObject.GUID, true);
 		try
 		{
 			string actualFormatString = GetActualFormatString(businessItem.BusinessObject);

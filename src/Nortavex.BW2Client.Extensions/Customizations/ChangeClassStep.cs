@@ -32,14 +32,14 @@ namespace Nortavex.BW2Client.Extensions.Customizations
 
         public void Apply(BusinessObjectBase businessObject)
         {
-            ((BusinessItem) businessObject).Properties["BrowserClass"].Value =
+            businessObject.Properties["BrowserClass"].Value =
                 customType.FullName.ToLower(CultureInfo.InvariantCulture);
         }
 
         public bool CanApply(BusinessObjectBase businessObject)
         {
             return string.Equals(
-                ReplaceEmptyValueWithBusinessItem(((BusinessItem) businessObject).Properties["BrowserClass"].ValueAsString),
+                ReplaceEmptyValueWithBusinessItem(businessObject.Properties["BrowserClass"].ValueAsString),
                 originalType.FullName, StringComparison.InvariantCultureIgnoreCase);
         }
 
@@ -48,7 +48,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations
             // An empty stored class counts as BusinessItem, so a default type can be matched by
             // typeof(BusinessItem).
             if (!string.Equals(
-                ReplaceEmptyValueWithBusinessItem(((BusinessItem) businessObject)
+                ReplaceEmptyValueWithBusinessItem(businessObject
                     .Properties["BrowserClass"].ValueAsString), customType.FullName,
                 StringComparison.InvariantCultureIgnoreCase))
             {
@@ -65,13 +65,13 @@ namespace Nortavex.BW2Client.Extensions.Customizations
             BusinessItem item = null;
             try
             {
-                item = ((BusinessItem) businessObject).Portal.CreateItem(((BusinessItem) businessObject).GUID, true);
+                item = businessObject.Portal.CreateItem(businessObject.GUID, true);
                 // Exact type match: a subclass of the custom type does not count as applied.
                 return item.GetType() == customType;
             }
             catch (Exception ex)
             {
-                ((BusinessItem) businessObject).Portal.Trace.Log(ex,
+                businessObject.Portal.Trace.Log(ex,
                     $"Failed to change class to [{customType}] because item can not be created: {ex.Message}");
                 // Any creation failure is reported as not applied rather than aborting the whole
                 // run.

@@ -22,7 +22,7 @@ public class ChangeFullTextSearchQueryStep : IBusinessObjectCustomizationStep, I
 
 	public void Apply(BusinessObjectBase businessObject)
 	{
-		((BusinessItem)businessObject).Properties["BusinessObjectInfo_FulltextQueryTemplate"].Value = customQuery;
+		businessObject.Properties["BusinessObjectInfo_FulltextQueryTemplate"].Value = customQuery;
 	}
 
 	/// <summary>
@@ -31,18 +31,18 @@ public class ChangeFullTextSearchQueryStep : IBusinessObjectCustomizationStep, I
 	/// </summary>
 	public bool CanApply(BusinessObjectBase businessObject)
 	{
-		return string.Equals(((BusinessItem)businessObject).Properties["BusinessObjectInfo_FulltextQueryTemplate"].ValueAsString, originalQuery, StringComparison.InvariantCultureIgnoreCase);
+		return string.Equals(businessObject.Properties["BusinessObjectInfo_FulltextQueryTemplate"].ValueAsString, originalQuery, StringComparison.InvariantCultureIgnoreCase);
 	}
 
 	public bool IsApplied(BusinessObjectBase businessObject)
 	{
 		// Applied only when both the property and the template loaded by the full-text index
 		// helper equal the custom query.
-		if (!string.Equals(((BusinessItem)businessObject).Properties["BusinessObjectInfo_FulltextQueryTemplate"].ValueAsString, customQuery, StringComparison.InvariantCultureIgnoreCase))
+		if (!string.Equals(businessObject.Properties["BusinessObjectInfo_FulltextQueryTemplate"].ValueAsString, customQuery, StringComparison.InvariantCultureIgnoreCase))
 		{
 			return false;
 		}
-		return string.Equals(new PrimeFTIndexDatabaseHelper(((BusinessItem)businessObject).Portal).LoadFTQueryTemplate(((BusinessItem)businessObject).ID), customQuery, StringComparison.InvariantCultureIgnoreCase);
+		return string.Equals(new PrimeFTIndexDatabaseHelper(businessObject.Portal).LoadFTQueryTemplate(businessObject.ID), customQuery, StringComparison.InvariantCultureIgnoreCase);
 	}
 
 	public override string ToString()

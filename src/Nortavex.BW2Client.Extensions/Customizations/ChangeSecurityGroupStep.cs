@@ -29,27 +29,27 @@ namespace Nortavex.BW2Client.Extensions.Customizations
 
         public void Apply(BusinessObjectBase businessObject)
         {
-            ((BusinessItem) businessObject).Properties["SecurityGroupGuid"].Value = securityGroupGuid;
+            businessObject.Properties["SecurityGroupGuid"].Value = securityGroupGuid;
         }
 
         public bool CanApply(BusinessObjectBase businessObject)
         {
             // Refuses when the target group cannot be found: a lookup result of 0 means no
             // matching item.
-            if (((BusinessItem) businessObject).Portal.Cache.get_LookupItemID(SecurityGroupBusinessObjectGuid,
+            if (businessObject.Portal.Cache.get_LookupItemID(SecurityGroupBusinessObjectGuid,
                 securityGroupGuid, "[{Item_Guid}]", false) == 0L)
             {
                 return false;
             }
 
             // Case-insensitive comparison, so GUIDs differing only in letter case count as equal.
-            return string.Equals(((BusinessItem) businessObject).Properties["SecurityGroupGuid"].ValueAsString,
+            return string.Equals(businessObject.Properties["SecurityGroupGuid"].ValueAsString,
                 originalSecurityGroupGuid, StringComparison.InvariantCultureIgnoreCase);
         }
 
         public bool IsApplied(BusinessObjectBase businessObject)
         {
-            return string.Equals(((BusinessItem) businessObject).Properties["SecurityGroupGuid"].ValueAsString,
+            return string.Equals(businessObject.Properties["SecurityGroupGuid"].ValueAsString,
                 securityGroupGuid, StringComparison.InvariantCultureIgnoreCase);
         }
 

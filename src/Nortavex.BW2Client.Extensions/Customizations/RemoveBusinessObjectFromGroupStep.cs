@@ -29,9 +29,9 @@ public class RemoveBusinessObjectFromGroupStep : IBusinessObjectCustomizationSte
 
 	public bool CanApply(BusinessObjectBase businessObject)
 	{
-		if (((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(businessObjectGroupId))
+		if (businessObject.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(businessObjectGroupId))
 		{
-			return string.Equals(((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Code, businessObjectGroupCode, System.StringComparison.CurrentCultureIgnoreCase);
+			return string.Equals(businessObject.Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Code, businessObjectGroupCode, System.StringComparison.CurrentCultureIgnoreCase);
 		}
 		return false;
 	}
@@ -40,7 +40,7 @@ public class RemoveBusinessObjectFromGroupStep : IBusinessObjectCustomizationSte
 	{
 		// Indexes the group without an Exists check, so it throws if the group id is gone; call
 		// after CanApply.
-		return ((BusinessItem)businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Members().All((OblaTec.BW2Browser.Infos.BusinessObjectInfo x) => x.ID != Id);
+		return businessObject.Portal.ConfigurationInfo.BusinessObjectGroupInfos[businessObjectGroupId].Members().All((OblaTec.BW2Browser.Infos.BusinessObjectInfo x) => x.ID != Id);
 	}
 
 	public override string ToString()

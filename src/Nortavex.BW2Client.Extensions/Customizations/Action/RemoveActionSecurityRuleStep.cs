@@ -54,7 +54,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Action {
                 return false;
 
             // The role must exist in the cache; an id of 0 means it was not found.
-            if (((BusinessItem)businessObject).Portal.Cache.get_LookupItemID(RoleBusinessObjectGuid, roleGuid, "[{Item_Guid}]") == 0)
+            if (businessObject.Portal.Cache.get_LookupItemID(RoleBusinessObjectGuid, roleGuid, "[{Item_Guid}]") == 0)
                 return false;
 
             // Only applicable while the action still has a row for the role, which also keeps the

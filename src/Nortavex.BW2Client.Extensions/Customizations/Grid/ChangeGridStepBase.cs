@@ -31,15 +31,15 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid
         {
             // The copy receives the change through automatic customization that starts from the
             // original item.
-            BusinessItem bi = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, false);
+            BusinessItem bi = businessObject.Portal.CreateItem(businessObject.GUID, false);
             try
             {
-                bi.StartAutomaticCustomization((BusinessItem)businessObject);
+                bi.StartAutomaticCustomization(businessObject);
                 // This cast throws if the control is missing or is not an updatable grid, unlike
                 // the checks in CanApply and IsApplied.
                 IUpdatableGridInfo tg = (IUpdatableGridInfo)bi.Host[gridKey];
                 // we have to use Application.Invoke to see the column after modification
-                ((BusinessItem)businessObject).Portal.Application.Invoke(
+                businessObject.Portal.Application.Invoke(
                     new System.Action(
                         () =>
                         {
@@ -57,7 +57,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid
 
         public bool CanApply(BusinessObjectBase businessObject)
         {
-            BusinessItem bi = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, false);
+            BusinessItem bi = businessObject.Portal.CreateItem(businessObject.GUID, false);
             try
             {
                 // The copy is shown first so that its controls exist before the grid is looked up.
@@ -78,7 +78,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid
 
         public bool IsApplied(BusinessObjectBase businessObject)
         {
-            BusinessItem copiedItem = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, false);
+            BusinessItem copiedItem = businessObject.Portal.CreateItem(businessObject.GUID, false);
 
             try
             {

@@ -77,7 +77,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
             }
 
             // check it behaves as expected, e. g. somebody may have modified business item's initializing code
-            var item = ((BusinessItem) businessObject).Portal.CreateItem(((BusinessItem) businessObject).GUID, false);
+            var item = businessObject.Portal.CreateItem(businessObject.GUID, false);
             try
             {
                 // A null default must leave the property empty; otherwise the value must equal the
@@ -85,7 +85,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
                 return (defaultValue == null && item.Properties[propertyName].IsEmpty) ||
                        (item.Properties[propertyName].Value != null &&
                         GetValueAsString(item.Properties[propertyName]).Equals(
-                            ((BusinessItem) businessObject).ReplaceSQL(defaultValue, false, null, false),
+                            businessObject.ReplaceSQL(defaultValue, false, null, false),
                             StringComparison.InvariantCultureIgnoreCase));
             }
             finally

@@ -67,7 +67,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
             }
             // The copy is closed in the finally block, so every early return below still releases
             // it.
-            BusinessItem item = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, true);
+            BusinessItem item = businessObject.Portal.CreateItem(businessObject.GUID, true);
             // we need create a copy of the item so we can change tmaxvalue freely and open and close many times if needed
             try
             {

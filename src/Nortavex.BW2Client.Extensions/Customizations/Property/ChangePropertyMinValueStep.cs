@@ -66,7 +66,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
                 return true;
             }
             // we need create a copy of the item so we can change the minvalue freely and open and close many times if needed
-            BusinessItem item = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, true);
+            BusinessItem item = businessObject.Portal.CreateItem(businessObject.GUID, true);
             try
             {
                 // Both the copy and the expected value are empty, so there is no limit to probe.

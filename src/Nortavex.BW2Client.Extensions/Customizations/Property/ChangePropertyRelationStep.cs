@@ -39,8 +39,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
             }
 
             // check if relation business object/object group exist
-            if (!((StreamBasedInfos) ((BusinessItem) businessObject).Portal.ConfigurationInfo.BusinessObjectInfos).Exists(guid) &&
-                !((StreamBasedInfos) ((BusinessItem) businessObject).Portal.ConfigurationInfo.BusinessObjectGroupInfos).Exists(guid))
+            if (!businessObject.Portal.ConfigurationInfo.BusinessObjectInfos.Exists(guid) &&
+                !businessObject.Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(guid))
             {
                 return false;
             }

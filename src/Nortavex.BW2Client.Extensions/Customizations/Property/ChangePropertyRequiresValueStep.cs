@@ -53,7 +53,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Property
             BusinessItem copiedItem = null;
             try
             {
-                copiedItem = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, true);
+                copiedItem = businessObject.Portal.CreateItem(businessObject.GUID, true);
                 // Clearing the value on the copy lets IsDataMissing show whether the required flag
                 // is actually enforced, without touching the real item.
                 copiedItem.Properties[propertyName].Value = null;

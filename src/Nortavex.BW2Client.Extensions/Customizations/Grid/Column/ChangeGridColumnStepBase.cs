@@ -34,17 +34,17 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column
 
         public void Apply(BusinessObjectBase businessObject)
         {
-            BusinessItem bi = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, false);
+            BusinessItem bi = businessObject.Portal.CreateItem(businessObject.GUID, false);
             try
             {
-                bi.StartAutomaticCustomization((BusinessItem)businessObject);
+                bi.StartAutomaticCustomization(businessObject);
 
                 // This cast throws if the control is missing or is not an updatable grid.
                 IUpdatableGridInfo tg = (IUpdatableGridInfo)bi.Host[gridKey];
 
                 // we have to use Application.Invoke
                 // to see the column after modification
-                ((BusinessItem)businessObject).Portal.Application.Invoke(
+                businessObject.Portal.Application.Invoke(
                     new System.Action(
                         () =>
                         {
@@ -68,7 +68,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column
 
         public bool CanApply(BusinessObjectBase businessObject)
         {
-            BusinessItem bi = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, false);
+            BusinessItem bi = businessObject.Portal.CreateItem(businessObject.GUID, false);
             try
             {
                 bi.Show(true);
@@ -89,7 +89,7 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column
 
         public bool IsApplied(BusinessObjectBase businessObject)
         {
-            BusinessItem copiedItem = ((BusinessItem)businessObject).Portal.CreateItem(((BusinessItem)businessObject).GUID, false);
+            BusinessItem copiedItem = businessObject.Portal.CreateItem(businessObject.GUID, false);
 
             try
             {
