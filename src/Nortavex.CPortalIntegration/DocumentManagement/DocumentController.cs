@@ -292,8 +292,8 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
 
             if (this.model.BusinessItem.Properties["Document_IsAttachment"].ValueAsBoolean || (this.model.OwnerUserId != Portal.User.ID && !Portal.User.IsAdmin))
             {
-                ((Control)this.Host.GetControls().OfType<InputControl>().FirstOrDefault(
-                    c => string.Equals(c.PropertyName, "Document_Private_Dimension_ID", StringComparison.InvariantCultureIgnoreCase))).Enabled = false;
+                this.Host.GetControls().OfType<InputControl>().FirstOrDefault(
+                    c => string.Equals(c.PropertyName, "Document_Private_Dimension_ID", StringComparison.InvariantCultureIgnoreCase)).Enabled = false;
             }
         }
 

@@ -342,7 +342,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
                 .Client
                 .ApiV1PrimeDocumentGetCommentCountAsync(document.Id);
 
-            return (int)result.Count;
+            return result.Count;
         }
 
         private int GetInt32(string columnName)

@@ -404,7 +404,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
               {
                   // The percentage is capped at 100 in case offset runs past the announced length.
                   // The int casts below assume the file is smaller than 2 GB.
-                  progressValue = Math.Min((double)longOffset * 100.0 / (double)longSize, 100.0);
+                  progressValue = Math.Min(longOffset * 100.0 / longSize, 100.0);
                   currentPos = (int)longOffset;
                   totalSize = (int)longSize;
               }
@@ -590,7 +590,7 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Services
                 }
 
                 ProgressItem.ProgressPercent = progressValue;
-                ((BusinessItem)ProgressItem).Show();
+                ProgressItem.Show();
             }
 
             private string GetCaptionByKey(string s)
