@@ -139,7 +139,7 @@ namespace Nortavex.Workflows
             ActivityXamlServicesSettings settings2 = new ActivityXamlServicesSettings();
             settings2.CompileExpressions = true;
 
-            return (Activity)ActivityXamlServices.Load(reader, settings2);
+            return ActivityXamlServices.Load(reader, settings2);
         }
 
 
