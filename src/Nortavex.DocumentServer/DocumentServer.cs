@@ -200,7 +200,7 @@ namespace Nortavex.DocumentServer
 						{
 							// The image is stretched to the full A4 size and its aspect ratio is
 							// not kept.
-							graphics.DrawImage(imagePage, new RectangleF(0, 0, (float)(int)PdfPaperSize.A4.Width, (float)(int)PdfPaperSize.A4.Height));
+							graphics.DrawImage(imagePage, new RectangleF(0, 0, (int)PdfPaperSize.A4.Width, (int)PdfPaperSize.A4.Height));
 							graphics.AddToPageForeground(newPage, 72, 72);
 						}
 						// Each page bitmap is disposed as soon as it is drawn, so only one file's
