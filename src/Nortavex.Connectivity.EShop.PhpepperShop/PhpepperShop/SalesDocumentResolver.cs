@@ -75,7 +75,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop
                     {
                         if (result != 0)
                         {
-                            var ex = new LocalizableException((String) null, "Found [{count}] sales documents by shop key [{key}]. At least two have status other than [Deleted].");
+                            var ex = new LocalizableException(null, "Found [{count}] sales documents by shop key [{key}]. At least two have status other than [Deleted].");
                             ex.LocalizableMessage.SetString("key", key);
                             // The count includes deleted rows.
                             ex.LocalizableMessage.SetInt32("count",table.RowCount);

@@ -296,7 +296,7 @@ namespace Nortavex.Connectivity.Mime.Mail
 			Email email = null;
 			try
 			{
-				email = portal.OpenItem(primeEmailId, BusinessItem.OpenStyle.OpenReadOnly, (BusinessObjectInfo)null) as Email;
+				email = portal.OpenItem(primeEmailId, BusinessItem.OpenStyle.OpenReadOnly, null) as Email;
 				return ((IMailBeeConverter)this).ConvertToMailMessage(email);
 			}
 			finally

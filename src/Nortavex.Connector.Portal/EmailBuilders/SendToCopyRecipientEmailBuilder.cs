@@ -33,8 +33,8 @@ namespace Nortavex.Connector.Portal.EmailBuilders
             businessItem.Properties["Activity_From"].TruncateAndAssign(emailAccount.Email, "...");
             businessItem.Properties["Activity_To"].TruncateAndAssign(copyRecipientEmail, "...");
             // Cc and Bcc are cleared so the copy never reaches the original's other recipients.
-            businessItem.Properties["Runtime_Cc"].TruncateAndAssign((string)null, "...");
-            businessItem.Properties["Runtime_Bcc"].TruncateAndAssign((string)null, "...");
+            businessItem.Properties["Runtime_Cc"].TruncateAndAssign(null, "...");
+            businessItem.Properties["Runtime_Bcc"].TruncateAndAssign(null, "...");
 
             // Outbox icon and to-be-sent status queue the copy for sending.
             businessItem.Properties["Activity_Icon_Dimension_ID"].ManagedValue = Business.Constants.Activities.Dimensions.EmailIconOutbox.Id;
