@@ -167,7 +167,7 @@ namespace Nortavex.Connectivity.EShop.PhpepperShop.Tests
 		{
 			Begin();
 			var import = new Import();
-			var error = new LocalizableException((string)null, "No price for [{Product}]");
+			var error = new LocalizableException(null, "No price for [{Product}]");
 			error.LocalizableMessage.SetString("Product", "A1");
 			import.WriteError = error;
 
