@@ -498,17 +498,17 @@ namespace Nortavex.BW2Client.Extensions
         {
             if (ex is BW2DataMissingException || ex.InnerException is BW2DataMissingException)
             {
-                BW2DataMissingException unmissingEx = null;
+                BW2DataMissingException missingDataException = null;
                 if (ex is BW2DataMissingException)
                 {
-                    unmissingEx = ex as BW2DataMissingException;
+                    missingDataException = ex as BW2DataMissingException;
                 }
                 else
                 {
-                    unmissingEx = ex.InnerException as BW2DataMissingException;
+                    missingDataException = ex.InnerException as BW2DataMissingException;
                 }
 
-                return new Hashtable { ["Caption"] = GetCaptionByKey(unmissingEx.PropertyName) };
+                return new Hashtable { ["Caption"] = GetCaptionByKey(missingDataException.PropertyName) };
             }
 
             return null;
