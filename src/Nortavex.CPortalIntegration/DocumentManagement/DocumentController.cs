@@ -541,10 +541,10 @@ namespace Nortavex.CPortalIntegration.DocumentManagement
             }
             else if (Relations.AdditionalRelationGuidsWithRegistryValue.Contains(guid))
             {
-                var button1 = new MessageBoxButton();
-                var values = FetchItemIds(guid, ref button1);
+                var chosenButton = new MessageBoxButton();
+                var values = FetchItemIds(guid, ref chosenButton);
 
-                if (button1 == MessageBoxButton.OK)
+                if (chosenButton == MessageBoxButton.OK)
                 {
                     this.model.AddDocumentLinksAsync(values).ConfigureAwait(false).GetAwaiter().GetResult();
                 }
