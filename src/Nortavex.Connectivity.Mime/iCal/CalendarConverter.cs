@@ -118,8 +118,8 @@ namespace Nortavex.Connectivity.Mime.iCal
 
             Attendee attendee = new Attendee();
 
-            string status1 = email.Properties["CalendarMail_PartStat"].ValueAsString.ToUpper(CultureInfo.InvariantCulture);
-            attendee.ParticipationStatus = status1;
+            string participationStatus = email.Properties["CalendarMail_PartStat"].ValueAsString.ToUpper(CultureInfo.InvariantCulture);
+            attendee.ParticipationStatus = participationStatus;
 
             string role = email.Properties["CalendarMail_Role"].ValueAsString;
             attendee.Role = role;
