@@ -428,9 +428,9 @@ namespace SelleVex.SuisseID
             // The array is pinned so the garbage collector cannot move it while native code reads
             // it; it is freed right after the call, so the native side must not keep the pointer.
             // A null value throws before any native call.
-            var handle1 = GCHandle.Alloc(value, GCHandleType.Pinned);
-            var ret = PdfSecureSetSessionPropertyBytesW(handle, name, handle1.AddrOfPinnedObject(), totalSize);
-            handle1.Free();
+            var pinnedValue = GCHandle.Alloc(value, GCHandleType.Pinned);
+            var ret = PdfSecureSetSessionPropertyBytesW(handle, name, pinnedValue.AddrOfPinnedObject(), totalSize);
+            pinnedValue.Free();
             return ret;
         }
 
