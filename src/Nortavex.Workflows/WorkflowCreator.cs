@@ -136,10 +136,10 @@ namespace Nortavex.Workflows
             var settings = new XamlXmlReaderSettings();
             var reader = new XamlXmlReader(xmlutf8, settings);
 
-            ActivityXamlServicesSettings settings2 = new ActivityXamlServicesSettings();
-            settings2.CompileExpressions = true;
+            ActivityXamlServicesSettings xamlServicesSettings = new ActivityXamlServicesSettings();
+            xamlServicesSettings.CompileExpressions = true;
 
-            return ActivityXamlServices.Load(reader, settings2);
+            return ActivityXamlServices.Load(reader, xamlServicesSettings);
         }
 
 
