@@ -63,7 +63,7 @@ Public Class SharedHelper
 
         Dim l_intDeletedShapeCount As Integer = 0
 
-        For Each l_shape As SpreadsheetGear.Shapes.IShape In CType(i_workSheet, SpreadsheetGear.IWorksheet).Shapes
+        For Each l_shape As SpreadsheetGear.Shapes.IShape In i_workSheet.Shapes
 
             If l_shape.Type = i_shapeType Then
 
