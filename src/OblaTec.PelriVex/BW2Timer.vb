@@ -80,7 +80,7 @@ Public Class BW2Timer
         <DebuggerStepThrough()>
         Get
             SyncLock Me
-                Return CBool(m_started)
+                Return m_started
             End SyncLock
         End Get
         <DebuggerStepThrough()>

@@ -369,34 +369,34 @@ Friend Class Database
                     ' read from the wrong offset.
                     Select Case FieldType(fieldIndex)
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tLong
-                            v = CType(bkr.ReadInt64(), Long)
+                            v = bkr.ReadInt64()
                             For r = 1 To rows - 1
                                 bkr.ReadInt64()
                             Next
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tInteger
-                            v = CType(bkr.ReadInt32(), Integer)
+                            v = bkr.ReadInt32()
                             For r = 1 To rows - 1
                                 bkr.ReadInt32()
                             Next
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tShort
-                            v = CType(bkr.ReadInt16(), Short)
+                            v = bkr.ReadInt16()
                             For r = 1 To rows - 1
                                 bkr.ReadInt16()
                             Next
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tByte
-                            v = CType(bkr.ReadByte(), Byte)
+                            v = bkr.ReadByte()
                             For r = 1 To rows - 1
                                 bkr.ReadByte()
                             Next
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tBoolean
-                            v = CType(bkr.ReadBoolean(), Boolean)
+                            v = bkr.ReadBoolean()
                             For r = 1 To rows - 1
                                 bkr.ReadBoolean()
                             Next
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tDecimal
                             ' The array initializer reads the four Int32 values left to right.
                             ' Together they are the 16 bytes BinaryWriter writes for a Decimal.
-                            v = CType(New Decimal(New Integer() {bkr.ReadInt32, bkr.ReadInt32, bkr.ReadInt32, bkr.ReadInt32}), Decimal)
+                            v = New Decimal(New Integer() {bkr.ReadInt32, bkr.ReadInt32, bkr.ReadInt32, bkr.ReadInt32})
                             For r = 1 To rows - 1
                                 bkr.ReadInt32()
                                 bkr.ReadInt32()
@@ -409,23 +409,23 @@ Friend Class Database
                                 bkr.ReadDouble()
                             Next
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tDate
-                            Dim l As Long = CType(bkr.ReadInt64(), Long)
+                            Dim l As Long = bkr.ReadInt64()
                             If l >= 0 Then v = New DateTime(l)
                             For r = 1 To rows - 1
                                 bkr.ReadInt64()
                             Next
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tString, Global.OblaTec.BW2Global.DataTypeEnum.tUniqueID
-                            v = CType(bkr.ReadString(), String)
+                            v = bkr.ReadString()
                             For r = 1 To rows - 1
                                 bkr.ReadString()
                             Next
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tByteArray
-                            Dim length As Integer = CType(bkr.ReadInt32, Integer)
+                            Dim length As Integer = bkr.ReadInt32
                             If length > 0 Then
                                 v = bkr.ReadBytes(length)
                             End If
                             For r = 1 To rows - 1
-                                length = CType(bkr.ReadInt32, Integer)
+                                length = bkr.ReadInt32
                                 If length > 0 Then
                                     bkr.ReadBytes(length)
                                 End If
