@@ -238,20 +238,20 @@ Public Class Skinning
         Draw.GetGraphics().DrawImage(imgBottomRight, New Rectangle(Rect.Right - imgBottomRight.Width, Rect.Bottom - imgBottomRight.Height, imgBottomRight.Width, imgBottomRight.Height))
 
         ' Shape edges
-        For iDraw As Integer = 0 To CInt(Rect.Height - imgTopLeft.Height - imgBottomLeft.Height - 1)
+        For iDraw As Integer = 0 To Rect.Height - imgTopLeft.Height - imgBottomLeft.Height - 1
             Dim imgLeft As Image = GetImage([Prefix], ImageSnippet.CenterLeft, Style)
             Draw.GetGraphics().DrawImage(imgLeft, New Rectangle(Rect.X, Rect.Y + imgTopLeft.Height + iDraw, imgLeft.Width, 1))
         Next
-        For iDraw As Integer = 0 To CInt(Rect.Height - imgTopRight.Height - imgBottomRight.Height - 1)
+        For iDraw As Integer = 0 To Rect.Height - imgTopRight.Height - imgBottomRight.Height - 1
             Dim imgRight As Image = GetImage([Prefix], ImageSnippet.CenterRight, Style)
             Draw.GetGraphics().DrawImage(imgRight, New Rectangle(Rect.Right - imgRight.Width, Rect.Y + imgTopRight.Height + iDraw, imgRight.Width, 1))
         Next
 
-        For iDraw As Integer = 0 To CInt(Rect.Width - imgTopLeft.Width - imgTopRight.Width - 1)
+        For iDraw As Integer = 0 To Rect.Width - imgTopLeft.Width - imgTopRight.Width - 1
             Dim imgTop As Image = GetImage([Prefix], ImageSnippet.Top, Style)
             Draw.GetGraphics().DrawImage(imgTop, New Rectangle(Rect.X + imgTopLeft.Width + iDraw, Rect.Y, 1, imgTop.Height))
         Next
-        For iDraw As Integer = 0 To CInt(Rect.Width - imgBottomLeft.Width - imgBottomRight.Width - 1)
+        For iDraw As Integer = 0 To Rect.Width - imgBottomLeft.Width - imgBottomRight.Width - 1
             Dim imgBottom As Image = GetImage([Prefix], ImageSnippet.Bottom, Style)
             Draw.GetGraphics().DrawImage(imgBottom, New Rectangle(Rect.X + imgBottomLeft.Width + iDraw, Rect.Bottom - imgBottom.Height, 1, imgBottom.Height))
         Next
@@ -303,20 +303,20 @@ Public Class Skinning
         Draw.GetGraphics().DrawImage(imgBottomRight, New Rectangle(Rect.Right - imgBottomRight.Width, Rect.Bottom - imgBottomRight.Height, imgBottomRight.Width, imgBottomRight.Height))
 
         ' Shape edges
-        For iDraw As Integer = 0 To CInt(Rect.Height - imgTopLeft.Height - imgBottomLeft.Height - 1)
+        For iDraw As Integer = 0 To Rect.Height - imgTopLeft.Height - imgBottomLeft.Height - 1
             Dim imgLeft As Image = GetImage([Prefix], ImageSnippet.CenterLeft, Style)
             Draw.GetGraphics().DrawImage(imgLeft, New Rectangle(Rect.X, Rect.Y + imgTopLeft.Height + iDraw, imgLeft.Width, 1))
         Next
-        For iDraw As Integer = 0 To CInt(Rect.Height - imgTopRight.Height - imgBottomRight.Height - 1)
+        For iDraw As Integer = 0 To Rect.Height - imgTopRight.Height - imgBottomRight.Height - 1
             Dim imgRight As Image = GetImage([Prefix], ImageSnippet.CenterRight, Style)
             Draw.GetGraphics().DrawImage(imgRight, New Rectangle(Rect.Right - imgRight.Width, Rect.Y + imgTopRight.Height + iDraw, imgRight.Width, 1))
         Next
 
-        For iDraw As Integer = 0 To CInt(Rect.Width - imgTopLeft.Width - imgTopRight.Width - 1)
+        For iDraw As Integer = 0 To Rect.Width - imgTopLeft.Width - imgTopRight.Width - 1
             Dim imgTop As Image = GetImage([Prefix], ImageSnippet.Top, Style)
             Draw.GetGraphics().DrawImage(imgTop, New Rectangle(Rect.X + imgTopLeft.Width + iDraw, Rect.Y, 1, imgTop.Height))
         Next
-        For iDraw As Integer = 0 To CInt(Rect.Width - imgBottomLeft.Width - imgBottomRight.Width - 1)
+        For iDraw As Integer = 0 To Rect.Width - imgBottomLeft.Width - imgBottomRight.Width - 1
             Dim imgBottom As Image = GetImage([Prefix], ImageSnippet.Bottom, Style)
             Draw.GetGraphics().DrawImage(imgBottom, New Rectangle(Rect.X + imgBottomLeft.Width + iDraw, Rect.Bottom - imgBottom.Height, 1, imgBottom.Height))
         Next
