@@ -698,7 +698,7 @@ Public Class ChartControl
                     aAxis.SetTextFormat(0, "")
                 Else
                     For k As Int32 = aSerie.ColumnCategoryAxis.Count() - 1 To 0 Step -1
-                        Dim col As ChartSeries.Column = CType(aSerie.ColumnCategoryAxis(k), ChartSeries.Column)
+                        Dim col As ChartSeries.Column = aSerie.ColumnCategoryAxis(k)
                         aAxis.SetTextFormat(order, col.ValueFormat)
                         order += 1
                     Next
