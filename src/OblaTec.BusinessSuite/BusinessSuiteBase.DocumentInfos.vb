@@ -355,12 +355,12 @@ Partial Public Class BusinessSuiteBase
                     ' a placeholder.
                     posDeb = InStrRev(txt, "[{", posFin)
                     If posDeb > 0 AndAlso posFin > posDeb Then
-                        pos = CInt(posFin + 2)
+                        pos = posFin + 2
                         ' posDeb and posFin are 1-based InStr positions while Substring is
                         ' 0-based, so the name starts at posDeb + 1 and has posFin - posDeb -
                         ' 2 characters. For "[{A}]": posDeb = 1, posFin = 4, so Substring(2,
                         ' 1) gives "A".
-                        Dim lColumnName As String = txt.Substring(posDeb + 1, CInt(posFin - posDeb - 2))
+                        Dim lColumnName As String = txt.Substring(posDeb + 1, posFin - posDeb - 2)
                         Dim lValue As String = ""
                         If lhtValues.ContainsKey(lColumnName) Then
                             lValue = CStr(lhtValues(lColumnName))
@@ -377,7 +377,7 @@ Partial Public Class BusinessSuiteBase
                         ' in by a value is never scanned for placeholders. For example, a
                         ' value "[{B}]" inserted at position 5 moves the search to position
                         ' 10.
-                        pos = CInt(posDeb + lValue.Length)
+                        pos = posDeb + lValue.Length
                     Else
                         Exit Do
                     End If

@@ -261,7 +261,7 @@ Partial Public Class BusinessSuiteBase
                         If CLng(sender.Value) <> 0 Then
                             ' Select the first site if there is only one for the selected company
                             For Each CSiteID As Long In Portal.Cache.GetCachedIDs(oRelatedProp.BrowseGUID)
-                                If CLng(Portal.Cache.GetItemID(CSiteID, "[{CompanySite_Company_ID}]")) = CLng(sender.Value) Then
+                                If Portal.Cache.GetItemID(CSiteID, "[{CompanySite_Company_ID}]") = CLng(sender.Value) Then
                                     CompSiteID = CSiteID
                                     NumSites += 1
                                 End If

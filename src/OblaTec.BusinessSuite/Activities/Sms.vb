@@ -494,7 +494,7 @@ Namespace Activities
                 End If
                 ' Outbox items become fully read-only only when interactive. Every other icon
                 ' locks From, To, DateSent and Remarks, whether interactive or not.
-                Select Case CType(Me.Properties.Item("Activity_Icon_Dimension_ID").ValueAsInt64, Long)
+                Select Case Me.Properties.Item("Activity_Icon_Dimension_ID").ValueAsInt64
                     Case Constants.Activities.Dimensions.SmsIconOutbox.ID
                         If Application.Interactive Then Me.ReadOnly = True
                     Case Else
@@ -818,7 +818,7 @@ Namespace Activities
                 lstMobiles.Sort()
                 ' Cell phone property names are sorted, so the first non-empty one by name wins.
                 ' For example, a Mobile1 value is taken before Mobile2.
-                If lstMobiles.Count > 0 Then Adr = CType(bi.Properties(CStr(lstMobiles(0))).DisplayValue(), String)
+                If lstMobiles.Count > 0 Then Adr = bi.Properties(CStr(lstMobiles(0))).DisplayValue()
                 bi.Close()
             Finally
                 If bi IsNot Nothing Then bi.Close()

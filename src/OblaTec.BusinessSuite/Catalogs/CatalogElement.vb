@@ -69,7 +69,7 @@ Public Class CatalogElement
 
     Protected Overrides Sub OnSaveInternal(ByVal dbs As DBScript, ByVal propertyResolver As Hashtable)
 		MyBase.OnSaveInternal(dbs, propertyResolver)
-		Dim elementType As CatalogElement.Type = CType(GetElementType(Portal.GetItemGUIDbyID(CType(Properties("CatalogStructure_ItemType_Dimension_ID").Value, Long))), CatalogElement.Type)
+		Dim elementType As CatalogElement.Type = GetElementType(Portal.GetItemGUIDbyID(CType(Properties("CatalogStructure_ItemType_Dimension_ID").Value, Long)))
 		Select Case elementType
             Case Type.Grouping, Type.EmptyPage
                 If ID = 0 Then
@@ -125,7 +125,7 @@ Public Class CatalogElement
 		MyBase.OnSyncUIState(reason)
 		' A reason of Nothing means a full sync.
 		If reason Is Nothing OrElse reason.Name = "CatalogStructure_ItemType_Dimension_ID" Then
-			Dim CatalogElementType As Type = CType(GetElementType(Portal.GetItemGUIDbyID(CType(Properties("CatalogStructure_ItemType_Dimension_ID").Value, Long))), Type)
+			Dim CatalogElementType As Type = GetElementType(Portal.GetItemGUIDbyID(CType(Properties("CatalogStructure_ItemType_Dimension_ID").Value, Long)))
 			Host.Container("ContainerGrouping").Visible = CatalogElementType = Type.Grouping
 			' The item lookup is off for Custom and empty pages. The templates are off only for
 			' empty pages.
@@ -172,8 +172,8 @@ Public Class CatalogElement
 
         ' Saving old BrowseGUID
 		Dim BrowseGUID As String = Properties("CatalogStructure_Item_ID").BrowseGUID
-        Dim CatalogElementType As Type = CType(GetElementType(Portal.GetItemGUIDbyID(CType(Properties("CatalogStructure_ItemType_Dimension_ID").Value, Long))), Type)
-		Select Case CType(CatalogElementType, Type)
+        Dim CatalogElementType As Type = GetElementType(Portal.GetItemGUIDbyID(CType(Properties("CatalogStructure_ItemType_Dimension_ID").Value, Long)))
+		Select Case CatalogElementType
             Case CatalogElement.Type.Grouping, Type.EmptyPage
                 If BrowseGUID <> "" Then
                     Properties("CatalogStructure_Item_ID").BrowseGUID = ""

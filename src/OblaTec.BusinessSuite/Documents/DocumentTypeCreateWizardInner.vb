@@ -925,8 +925,8 @@ Namespace Documents
             ProgressBarText = GetCaptionByKey("EditDocument")
             ProgressBarPercent = 90
 
-            If TypeOf document Is DocumentBase AndAlso DirectCast(document, DocumentBase).IsSerialLetterDetached() Then
-                Await DirectCast(document, DocumentBase).RefreshSerialLetterData()
+            If TypeOf document Is DocumentBase AndAlso document.IsSerialLetterDetached() Then
+                Await document.RefreshSerialLetterData()
             End If
 
             document.EditDocument()

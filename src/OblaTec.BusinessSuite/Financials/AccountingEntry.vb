@@ -284,7 +284,7 @@ Public Class AccountingEntry
 				Me.m_OldBalance =
 					GetFinancialAccountBalance(
 						CType(Me.Parent.Properties("FinancialDocument_Company_ID").Value, Int64),
-						CType(FinancialAccountID, Int64),
+						FinancialAccountID,
 						Me.Parent.ID,
 						CType(Me.Parent.Properties("FinancialDocument_Source_FinancialDocument_ID").Value, Int64),
 						CType(Me.ID, String),

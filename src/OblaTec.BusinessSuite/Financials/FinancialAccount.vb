@@ -55,7 +55,7 @@ Public Class FinancialAccount
             Case "TGDependencies"
                 Select Case e.Name
                     Case "RefreshingData"
-                        With CType(CType(e, OblaTec.BW2Browser.Controls.TreeGrid.RefreshingData).Table, Table)
+                        With CType(e, OblaTec.BW2Browser.Controls.TreeGrid.RefreshingData).Table
                             ' Columns are added only if missing, so a repeated refresh of the same
                             ' table does not add them twice.
                             If Not .Columns.Exists("NumberOfBankAccounts") Then

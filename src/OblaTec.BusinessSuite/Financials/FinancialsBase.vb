@@ -233,14 +233,14 @@ Namespace Financials
 
                     ' The correction account comes from the document currency. Without one the
                     ' method returns a message key and nothing is queued.
-                    Dim idFinanAcc As Long = CLng(Portal.Cache.GetItemID(ABS_currencyID, "[{Currency_Correction_FinancialAccount_ID}]"))
+                    Dim idFinanAcc As Long = Portal.Cache.GetItemID(ABS_currencyID, "[{Currency_Correction_FinancialAccount_ID}]")
                     If idFinanAcc = 0 Then
                         Return "NoCorrectionAccountOnCurrency"
                     End If
 
                     ci.Properties("FinancialDocumentItem_FinancialAccount_ID").Value = idFinanAcc
-                    Dim idTypeFinAcc As Long = CLng(Portal.Cache.GetItemID(idFinanAcc, "[{FinancialAccount_Type_Dimension_ID}]"))
-                    Dim FinAccSign As Decimal = CDec(Portal.Cache.GetItemDecimal(idTypeFinAcc, "[{Dimension_CustomMoney01}]"))
+                    Dim idTypeFinAcc As Long = Portal.Cache.GetItemID(idFinanAcc, "[{FinancialAccount_Type_Dimension_ID}]")
+                    Dim FinAccSign As Decimal = Portal.Cache.GetItemDecimal(idTypeFinAcc, "[{Dimension_CustomMoney01}]")
                     ci.Properties("FinancialDocumentItem_FinancialAccountSign").ManagedValue = FinAccSign
                     ' Negates the imbalance and applies the account sign so the entry cancels it
                     ' in the signed sum. Example: an imbalance of 0.03 on an account with sign 1
@@ -271,7 +271,7 @@ Namespace Financials
                     ci.Properties("FinancialDocumentItem_CC_Currency_ID").Value = CompCurrID
                     ci.Properties("FinancialDocumentItem_CC_CurrencyRate").Value = calc.GetExchangeRate(calc.GetCompanyCurrency(CompanyID).Id, CompanyID, DocumentDate)
 
-                    Dim idCurrFinAcc As Long = CLng(Portal.Cache.GetItemID(idFinanAcc, "[{FinancialAccount_Currency_ID}]"))
+                    Dim idCurrFinAcc As Long = Portal.Cache.GetItemID(idFinanAcc, "[{FinancialAccount_Currency_ID}]")
 
                     ' The exception is caught below and returned as message text, so callers see
                     ' it like any other failure and the entry is not queued.
@@ -500,10 +500,10 @@ Namespace Financials
                 Return 1D
             End If
 
-            Dim idTypFinAcc As Long = CLng(Portal.Cache.GetItemID(faID, "[{FinancialAccount_Type_Dimension_ID}]"))
+            Dim idTypFinAcc As Long = Portal.Cache.GetItemID(faID, "[{FinancialAccount_Type_Dimension_ID}]")
             ' The sign comes from the account type's Dimension_CustomMoney01, the same lookup
             ' CreateRoundingEntry uses.
-            Dim FinAccSign = CDec(Portal.Cache.GetItemDecimal(idTypFinAcc, "[{Dimension_CustomMoney01}]"))
+            Dim FinAccSign = Portal.Cache.GetItemDecimal(idTypFinAcc, "[{Dimension_CustomMoney01}]")
             Return FinAccSign
         End Function
 

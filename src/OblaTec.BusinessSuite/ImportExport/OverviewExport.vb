@@ -37,7 +37,7 @@ Namespace ImportExport
                     Case "ExportToExcel"
                         Try
                             Dim MyTreeGrid = CType(Host.Control("TGExportData"), TreeGrid)
-                            Dim MyIDs As Long() = CType(MyTreeGrid, TreeGrid).GetSelectedIDs()
+                            Dim MyIDs As Long() = MyTreeGrid.GetSelectedIDs()
                             For Counter As Integer = 0 To MyIDs.GetUpperBound(0)
                                 Dim RowIndex = MyTreeGrid.InnerTable.GetRowIndex(MyIDs(Counter), "Dimension_ID")
                                 Try

@@ -2320,7 +2320,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                 'Set file attributes to read write
                 If (mailtoFile.Attributes And FileAttributes.ReadOnly) <> 0 Then
                     ' FileInfo.Delete fails on a read-only file, so the flag is cleared first.
-                    mailtoFile.Attributes = mailtoFile.Attributes And (Not CType(FileAttributes.ReadOnly, FileAttributes))
+                    mailtoFile.Attributes = mailtoFile.Attributes And (Not FileAttributes.ReadOnly)
                 End If
                 'Delete folder
                 If IO.Directory.Exists(tagertPath) Then

@@ -510,7 +510,7 @@ Public Class ExplorerPlus
             Me.UserSettings.RemoveValue("TGView_" & pageID & "_SelectionID")
         End If
         If ReadSelectionID <> 0 Then
-            Return New Long() {CType(ReadSelectionID, Long)}
+            Return New Long() {ReadSelectionID}
         Else
             Return Nothing
         End If

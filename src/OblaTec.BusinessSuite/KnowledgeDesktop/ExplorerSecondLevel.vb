@@ -203,7 +203,7 @@ Public Class ExplorerView
 
 
     If SubStructureID <> 0 Then
-      Dim item As BusinessItem = CType(StartItem.CreateItem("e56b2d10-7aeb-4834-ae4a-5f03775c2038", False), BusinessItem)
+      Dim item As BusinessItem = StartItem.CreateItem("e56b2d10-7aeb-4834-ae4a-5f03775c2038", False)
       item.Properties("Runtime_FromSubStructure").Value = SubStructureID
       item.Properties("Runtime_FromViewID").Value = ViewID
       Try
@@ -325,7 +325,7 @@ Public Class ExplorerView
     Try
       ' The button is enabled only while the filter has selected SQL, so an empty filter cannot be
       ' saved.
-      filter.Control.Container.Host.BusinessItem.Menus("AddCustomFilter").Enabled = CBool(filter.GetSelectedSQL <> "")
+      filter.Control.Container.Host.BusinessItem.Menus("AddCustomFilter").Enabled = filter.GetSelectedSQL <> ""
     Catch
       'nuttin
     End Try

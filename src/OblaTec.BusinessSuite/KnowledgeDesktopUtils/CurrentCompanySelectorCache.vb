@@ -288,7 +288,7 @@ Public NotInheritable Class CurrentCompanySelectorCache
 			If tPersonnels_noSites.RowCount > 0 Then
 				If initial Then
 					defaultCompanyId = CType(tPersonnels_noSites.GetValue("Personnel_Company_ID"), Int32)
-					defaultCompanySiteId = CType(0, Int32)
+					defaultCompanySiteId = 0
 				End If
 			End If
 
@@ -388,7 +388,7 @@ Public NotInheritable Class CurrentCompanySelectorCache
 		If m_enabled Then
 			' Throws KeyNotFoundException for a company not in the cache. Company 0 always has a
 			' list.
-			Dim sitesForCompany = CType(companySites(CompanyId), List(Of Int32))
+			Dim sitesForCompany = companySites(CompanyId)
 			Dim list As New List(Of KeyValuePair(Of Int32, String))(sitesForCompany.Count)
 			For Each id As Integer In sitesForCompany
 				Dim siteName As String = BW2Browser.Portal.CurrentInstance.Cache.GetItemText(m_LanguageId, id, "[{CompanySite_LastName}]")

@@ -248,8 +248,8 @@ Public Class ProductBase
                     ' Without a cache entry for the user, company and site stay 0 and the count
                     ' searches for company and site 0.
                     If Portal.Cache.CacheExists(Portal.User.ID) Then
-                        IDs = CLng(Portal.Cache.GetItemID(Portal.User.ID, "[{Personnel_Company_ID}]"))
-                        CIDs = CLng(Portal.Cache.GetItemID(Portal.User.ID, "[{Personnel_CompanySite_ID}]"))
+                        IDs = Portal.Cache.GetItemID(Portal.User.ID, "[{Personnel_Company_ID}]")
+                        CIDs = Portal.Cache.GetItemID(Portal.User.ID, "[{Personnel_CompanySite_ID}]")
                     End If
                     Dim sql = $"SELECT COUNT(*) 
 FROM twofProductsVariantsWarehouses

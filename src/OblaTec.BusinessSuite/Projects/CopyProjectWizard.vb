@@ -196,7 +196,7 @@ Public Class CopyProjectWizard
         For i As Integer = 0 To t.RowCount - 1
             Dim oldItem As BusinessItem = Nothing
             Try
-                oldItem = dbs.Portal.OpenItem(CType(t.GetValueAsInt64(i, "ActivityTemplateSelectorItem_ActivityTemplateSelector_ID"), Int64))
+                oldItem = dbs.Portal.OpenItem(t.GetValueAsInt64(i, "ActivityTemplateSelectorItem_ActivityTemplateSelector_ID"))
                 Dim newItem As BusinessItem = dbs.Portal.CreateItem(Nortavex.Business.Constants.Activities.Objects.TemplateSelector.Guid)
                 newItem.CopyFrom(oldItem)
                 ' If the same selector is listed twice in t, Add throws and the script is never
@@ -214,8 +214,8 @@ Public Class CopyProjectWizard
         For i As Integer = 0 To t.RowCount - 1
             Dim oldItem As BusinessItem = Nothing
             Try
-                oldItem = dbs.Portal.OpenItem(CType(t.GetValueAsInt64(i, "ActivityTemplateSelectorItem_ID"), Int64))
-                Dim templateSelectorId As Long = CType(t.GetValueAsInt64(i, "ActivityTemplateSelectorItem_ActivityTemplateSelector_ID"), Int64)
+                oldItem = dbs.Portal.OpenItem(t.GetValueAsInt64(i, "ActivityTemplateSelectorItem_ID"))
+                Dim templateSelectorId As Long = t.GetValueAsInt64(i, "ActivityTemplateSelectorItem_ActivityTemplateSelector_ID")
                 Dim newItem As BusinessItem = dbs.Portal.CreateItem(Nortavex.Business.Constants.Activities.Objects.TemplateSelectorAssignment.Guid)
                 newItem.CopyFrom(oldItem)
                 ' Points the new assignment at the copied selector rather than the old one.
@@ -232,11 +232,11 @@ Public Class CopyProjectWizard
         For i As Integer = 0 To t.RowCount - 1
             Dim oldItem As BusinessItem = Nothing
             Try
-                oldItem = dbs.Portal.OpenItem(CType(t.GetValueAsInt64(i, "ActivityTemplate_ID"), Int64))
-                Dim activityTemplateBoId As Int64 = CType(t.GetValueAsInt64(i, "ActivityTemplate_BOID"), Int64)
+                oldItem = dbs.Portal.OpenItem(t.GetValueAsInt64(i, "ActivityTemplate_ID"))
+                Dim activityTemplateBoId As Int64 = t.GetValueAsInt64(i, "ActivityTemplate_BOID")
                 ' The selector ID comes from the opened item, because the query returns only the
                 ' template's ID and BOID.
-                Dim templateSelectorId As Int64 = CType(oldItem.Properties.Item("ActivityTemplate_ActivityTemplateSelector_ID").ValueAsInt64, Int64)
+                Dim templateSelectorId As Int64 = oldItem.Properties.Item("ActivityTemplate_ActivityTemplateSelector_ID").ValueAsInt64
 
                 ' The new template is created with the same object type as the original, looked up
                 ' from its BOID.
@@ -254,9 +254,9 @@ Public Class CopyProjectWizard
         For i As Integer = 0 To t.RowCount - 1
             Dim oldItem As BusinessItem = Nothing
             Try
-                oldItem = dbs.Portal.OpenItem(CType(t.GetValueAsInt64(i, "DocumentTemplate_ID"), Int64))
-                Dim documentTemplateBoId As Int64 = CType(t.GetValueAsInt64(i, "DocumentTemplate_BOID"), Int64)
-                Dim templateSelectorId As Int64 = CType(oldItem.Properties.Item("DocumentTemplate_ActivityTemplateSelector_ID").ValueAsInt64, Int64)
+                oldItem = dbs.Portal.OpenItem(t.GetValueAsInt64(i, "DocumentTemplate_ID"))
+                Dim documentTemplateBoId As Int64 = t.GetValueAsInt64(i, "DocumentTemplate_BOID")
+                Dim templateSelectorId As Int64 = oldItem.Properties.Item("DocumentTemplate_ActivityTemplateSelector_ID").ValueAsInt64
 
                 Dim newItem As BusinessItem = dbs.Portal.CreateItem(dbs.Portal.GetItemGUIDbyID(documentTemplateBoId))
                 newItem.CopyFrom(oldItem)
@@ -285,7 +285,7 @@ Public Class CopyProjectWizard
         If dict.RowCount = 0 Then Return Enumerable.Empty(Of Int64)()
         Dim targets As New List(Of Int64)
         For i As Integer = 0 To dict.RowCount - 1
-            targets.Add(CType(dict.GetValueAsInt64(i, "CampaignTarget_ID"), Int64))
+            targets.Add(dict.GetValueAsInt64(i, "CampaignTarget_ID"))
         Next
         Return targets
     End Function

@@ -85,7 +85,7 @@ Public Class CalendarView
             Return
         End If
 
-        Dim ctrlFilterToolbar As BW2Browser.Controls.FilterToolbar = TryCast(DirectCast(Host.Control("Calendar1"), Nortavex.Controls.Calendar.CalendarControl).FilterToolBar, BW2Browser.Controls.FilterToolbar)
+        Dim ctrlFilterToolbar As BW2Browser.Controls.FilterToolbar = DirectCast(Host.Control("Calendar1"), Nortavex.Controls.Calendar.CalendarControl).FilterToolBar
         ctrlFilterToolbar.ClearSelection()
         ' The participant filters are temporary and are not saved as the user's filter selection.
         ctrlFilterToolbar.SuppressSaveFilterUserSetting = True

@@ -428,7 +428,7 @@ Public Class DefinitionBase
 
         Dim SaveAsName As String = FileDialog.SaveAsDialog(GetCaptionByKey("SaveAs"), defaultFileName, "", Nothing)
         If SaveAsName <> "" Then
-            ReportEngine.DownloadReport(Me, Portal.GetItemGUIDbyID(CLng(ID)), SaveAsName, False)
+            ReportEngine.DownloadReport(Me, Portal.GetItemGUIDbyID(ID), SaveAsName, False)
         End If
     End Sub
 

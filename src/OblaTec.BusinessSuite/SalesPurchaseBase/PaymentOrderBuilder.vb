@@ -107,7 +107,7 @@ Namespace SalesPurchaseBase
                 ' The discount is computed from the row just read, at the payment date the caller
                 ' gave for this document.
                 Dim paymentAmountDiscount = CalculateDiscountForDocument(documentId, prefix, doc.PaymentDate, docDataTable, i)
-                paymentLineData = New PaymentOrderLineData(documentId, documentBoId, doc.Amount, paymentAmountDiscount.Discount, docCurrencyId, bankAccountId, accountId, CStr(docNumber), doc.PaymentDate,
+                paymentLineData = New PaymentOrderLineData(documentId, documentBoId, doc.Amount, paymentAmountDiscount.Discount, docCurrencyId, bankAccountId, accountId, docNumber, doc.PaymentDate,
                 paymentAmountDiscount.Amount, 0, companyId, isPaymentDraft)
                 paymentLineData.PaymentFileType = paymentFileTypeId
                 paymentLineData.HasEbicsConnector = paymentExternalConnectorId <> 0

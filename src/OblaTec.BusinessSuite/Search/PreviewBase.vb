@@ -574,7 +574,7 @@ Namespace Search
       End If
 
       If SuppressIf IsNot Nothing Then
-        If (SuppressIf = "" AndAlso HighlightValue = "") OrElse CBool((";" & SuppressIf & ";").IndexOf(";" & HighlightValue & ";") >= 0) Then
+        If (SuppressIf = "" AndAlso HighlightValue = "") OrElse ((";" & SuppressIf & ";").IndexOf(";" & HighlightValue & ";") >= 0) Then
           'The property is missing
           ToSuppress = True
           Return Nothing

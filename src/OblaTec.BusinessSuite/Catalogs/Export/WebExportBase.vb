@@ -106,7 +106,7 @@ Namespace Catalogs.Export
             Dim bShowDialog As Boolean = True
             ' In a multi-action the dialog is shown only while the stored answer is non-zero;
             ' otherwise the settings saved in CustomData by an earlier call are reused.
-            If bIsMulti Then bShowDialog = (CType(m_Engine.BusinessItem.ActionCallerInfo.MultiActionAnswer, MessageBoxButton) <> 0)
+            If bIsMulti Then bShowDialog = (m_Engine.BusinessItem.ActionCallerInfo.MultiActionAnswer <> 0)
 
 			If bShowDialog Then
 

@@ -39,11 +39,11 @@ Namespace Financials.Budgets
 
             ' A zero ID selects only items without that dimension (IS NULL). It does not mean any
             ' value.
-            sql &= " AND FinancialAccountBudgetItem_CostUnit_ID" & CStr(CStr(IIf(data.CostUnitId <> 0, " = " & data.CostUnitId, " IS NULL")))
-            sql &= " AND FinancialAccountBudgetItem_BusinessUnit_Dimension_ID" & CStr(CStr(IIf(data.BusinessUnitId <> 0, " = " & data.BusinessUnitId, " IS NULL")))
-            sql &= " AND FinancialAccountBudgetItem_ProfitCenter_Dimension_ID" & CStr(CStr(IIf(data.ProfitCenterId <> 0, " = " & data.ProfitCenterId, " IS NULL")))
-            sql &= " AND FinancialAccountBudgetItem_Project_ID" & CStr(CStr(IIf(data.ProjectId <> 0, " = " & data.ProjectId, " IS NULL")))
-            sql &= " AND FinancialAccountBudgetItem_Personnel_ID" & CStr(CStr(IIf(data.PersonnelId <> 0, " = " & data.PersonnelId, " IS NULL")))
+            sql &= " AND FinancialAccountBudgetItem_CostUnit_ID" & CStr(IIf(data.CostUnitId <> 0, " = " & data.CostUnitId, " IS NULL"))
+            sql &= " AND FinancialAccountBudgetItem_BusinessUnit_Dimension_ID" & CStr(IIf(data.BusinessUnitId <> 0, " = " & data.BusinessUnitId, " IS NULL"))
+            sql &= " AND FinancialAccountBudgetItem_ProfitCenter_Dimension_ID" & CStr(IIf(data.ProfitCenterId <> 0, " = " & data.ProfitCenterId, " IS NULL"))
+            sql &= " AND FinancialAccountBudgetItem_Project_ID" & CStr(IIf(data.ProjectId <> 0, " = " & data.ProjectId, " IS NULL"))
+            sql &= " AND FinancialAccountBudgetItem_Personnel_ID" & CStr(IIf(data.PersonnelId <> 0, " = " & data.PersonnelId, " IS NULL"))
             sql &= " GROUP BY FinancialAccountBudgetItem_FinancialAccount_ID"
 
             Dim budgets As Table = Portal.CurrentInstance.GetTableNoCacheUpdate(sql)

@@ -42,7 +42,7 @@ Namespace Financials.Budgets
             ' Only when created under a parent BusinessItem of this business object GUID are the
             ' budget's ID, period, dimension and company currency copied from it. Otherwise
             ' _DateFrom and _DateTo keep their default value.
-            If Not Parent Is Nothing AndAlso TypeOf Parent Is BusinessItem AndAlso DirectCast(Parent, BusinessItem).BusinessObject.GUID = "4293e9cd-dfab-4141-a421-74eaa64b2e2a" Then
+            If Not Parent Is Nothing AndAlso TypeOf Parent Is BusinessItem AndAlso Parent.BusinessObject.GUID = "4293e9cd-dfab-4141-a421-74eaa64b2e2a" Then
                 ' Only a new item (ID 0) takes the budget ID, so a loaded item keeps its stored
                 ' reference.
                 If ID = 0 Then

@@ -384,7 +384,7 @@ Namespace Financials.Debtors
                     ' date strictly before today counts. The SQL filter in Remind also loads
                     ' documents due today; those are listed on the reminder but do not raise the
                     ' level or the count.
-                    Return CDate(DocumentDueDate) > Nothing AndAlso DateDiff(DateInterval.Day, Date.Today, CDate(DocumentDueDate)) < 0
+                    Return DocumentDueDate > Nothing AndAlso DateDiff(DateInterval.Day, Date.Today, DocumentDueDate) < 0
                 End Get
             End Property
 
@@ -674,7 +674,7 @@ Namespace Financials.Debtors
                             End If
                             If indexDocuments = -1 _
                                 OrElse CBool(tables(3).GetValue(indexDocuments, "Dunning_NeverDun")) _
-                                OrElse minRequiredAmount > CDec(Math.Abs(CDec(t.GetValue(i, "SD_Amount")))) Then
+                                OrElse minRequiredAmount > Math.Abs(CDec(t.GetValue(i, "SD_Amount"))) Then
                                 DeleteRow(t, i)
                                 Continue For
                             End If

@@ -433,7 +433,7 @@ WHERE FinancialDocument_ID = {itemId}
                 Return False
             End If
 
-            If Not Properties("FinancialDocument_FinancialTransfer_ID").IsEmpty AndAlso CBool(Nortavex.Business.Constants.Finance.Registry.TransferredDocumentsReadOnly.Value) Then
+            If Not Properties("FinancialDocument_FinancialTransfer_ID").IsEmpty AndAlso Nortavex.Business.Constants.Finance.Registry.TransferredDocumentsReadOnly.Value Then
                 Return False
             End If
 

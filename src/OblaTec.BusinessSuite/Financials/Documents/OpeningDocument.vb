@@ -138,7 +138,7 @@ Namespace Financials.Documents
                 If Properties("FinancialDocument_Date").HasChanged OrElse Properties("FinancialDocument_DateEnd").HasChanged Then
                     ' A closed period rejects any change to its start or end date, regardless of
                     ' other documents.
-                    If CLng(Properties("FinancialDocument_AccountingPeriod_Status_Dimension_ID").ValueAsInt64) = Constants.Finance.Dimensions.AccountingPeriodStatusClosed.Id Then
+                    If Properties("FinancialDocument_AccountingPeriod_Status_Dimension_ID").ValueAsInt64 = Constants.Finance.Dimensions.AccountingPeriodStatusClosed.Id Then
                         Me.Portal.Trace.Log("Dates of an opening entry cannot be changed if it is closed", Me)
                         Throw New BW2CancelledException("DontEditDocument", Nothing)
                     ElseIf FinancialDocumentsDifferenceExistInPeriod(ID, Portal, DocumentDate, DocumentDateEnd) Then

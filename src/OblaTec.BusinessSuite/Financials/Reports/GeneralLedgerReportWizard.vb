@@ -43,7 +43,7 @@ Namespace Financials.Reports
 			Dim SortBy As Integer = GeneralLedgerReportWizard.Sorting.ByDate
 
 			If UserSettings.KeyExists("Runtime_Sorting") Then
-				SortBy = CInt(UserSettings.GetInteger("Runtime_Sorting"))
+				SortBy = UserSettings.GetInteger("Runtime_Sorting")
 			End If
 
 			Me.Properties("Runtime_Sorting").Value = SortBy

@@ -27,7 +27,7 @@ Namespace Financials.Reports
                 If Sender.Name = "TreeGrid1" Then
                     ' The selected tree row is turned into its item GUID. A GUID that matches no
                     ' case below does nothing.
-                    Dim Report As String = CStr(Me.Portal.GetItemGUIDbyID(Sender.SelectedItemID))
+                    Dim Report As String = Me.Portal.GetItemGUIDbyID(Sender.SelectedItemID)
 
                     Select Case Report
                         ' Each case group shares one wizard. The Use* flags set here are read

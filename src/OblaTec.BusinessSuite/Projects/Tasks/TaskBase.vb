@@ -97,8 +97,8 @@ Public Class TaskBase
 
 		' A row in either result means the project matched the member or manager template. An
 		' empty result means no such right.
-		Dim IsMember As Boolean = rs.GetRowCount(CStr(ID & "_IsMember")) > 0
-		Dim IsManager As Boolean = rs.GetRowCount(CStr(ID & "_IsManager")) > 0
+		Dim IsMember As Boolean = rs.GetRowCount(ID & "_IsMember") > 0
+		Dim IsManager As Boolean = rs.GetRowCount(ID & "_IsManager") > 0
 
 		' Without membership the task is closed before the exception, so it is not left open with
 		' no permission.

@@ -24,11 +24,11 @@ Public Class OverviewPurchaseDocumentItems
             Dim PurchaseItemID As Long = CLng(0)
             Dim PurchaseItemBOID As Long = CLng(0)
             Dim TG As BW2Browser.Controls.TreeGrid = CType(sender, BW2Browser.Controls.TreeGrid)
-            Dim RowIndex As Integer = CInt(TG.GetRowIndex(TG.SelectedItemID))
-            PurchaseID = CLng(TG.InnerTable.GetValue(Of Long)(RowIndex, "PurchaseDocumentItem_PurchaseDocument_ID"))
-            PurchaseBOID = CLng(TG.InnerTable.GetValue(Of Long)(RowIndex, "PurchaseDocument_BOID"))
-            PurchaseItemID = CLng(TG.InnerTable.GetValue(Of Long)(RowIndex, "PurchaseDocumentItem_ID"))
-            PurchaseItemBOID = CLng(TG.InnerTable.GetValue(Of Long)(RowIndex, "PurchaseDocumentItem_BOID"))
+            Dim RowIndex As Integer = TG.GetRowIndex(TG.SelectedItemID)
+            PurchaseID = TG.InnerTable.GetValue(Of Long)(RowIndex, "PurchaseDocumentItem_PurchaseDocument_ID")
+            PurchaseBOID = TG.InnerTable.GetValue(Of Long)(RowIndex, "PurchaseDocument_BOID")
+            PurchaseItemID = TG.InnerTable.GetValue(Of Long)(RowIndex, "PurchaseDocumentItem_ID")
+            PurchaseItemBOID = TG.InnerTable.GetValue(Of Long)(RowIndex, "PurchaseDocumentItem_BOID")
             ' A zero parent ID means the row has no document to open, so the event passes on to
             ' the base handler.
             If PurchaseID <> 0 Then

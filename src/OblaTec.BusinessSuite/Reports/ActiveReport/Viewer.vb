@@ -803,7 +803,7 @@ Namespace Reports.ActiveReport
         Private Sub ConfigureSubReportsMenuItems()
             If Me.Host Is Nothing OrElse Me.m_ReportEngine Is Nothing OrElse Not Me.m_ReportEngine.ActiveReportReportBinder.SubReports.Count > 0 OrElse Me.m_ReportEngine.Document Is Nothing Then Return
 
-            Me.m_TB_SubReports = CType(CType(Me.Host.Control("ReportViewerControl"), BW2Browser.Controls.WindowsWrapperControl).ToolBar, BW2Browser.Controls.ToolBar)
+            Me.m_TB_SubReports = CType(Me.Host.Control("ReportViewerControl"), BW2Browser.Controls.WindowsWrapperControl).ToolBar
             Me.m_SubReportsOptionGroupsMItems.Clear()
             Dim MItem_SubReports As BW2Browser.Tools.MenuItem = Me.Menus("ARViewerSubReportsMenuItems")
 

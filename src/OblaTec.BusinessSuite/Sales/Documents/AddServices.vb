@@ -499,7 +499,7 @@ Service_SalesDocument_ID IS NOT NULL
                 ' Moves the base order past the lines just built, so a later batch continues the
                 ' sequence. After 3 rows, base 0 becomes 0.003 and the next first line gets 0.004.
                 Properties("Runtime_DropTarget_NodeOrder").Value =
-                    CDec(tNodeOrder) + (tSelectResult.RowCount * tDropTargetStep)
+                    tNodeOrder + (tSelectResult.RowCount * tDropTargetStep)
             End If
             Return tList
         End Function

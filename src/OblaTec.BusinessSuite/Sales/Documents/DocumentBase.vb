@@ -434,11 +434,11 @@ Public MustInherit Class DocumentBase
         ' The account is taken from the parent only for new documents opened from a parent that is
         ' still open.
         If Not Parent Is Nothing AndAlso Not Parent.IsClosed AndAlso ID = 0 Then
-            TrySetDefaultValue("Account_ID", CType(Properties("SalesDocument_Account_ID"), BusinessProperty))
+            TrySetDefaultValue("Account_ID", Properties("SalesDocument_Account_ID"))
         End If
 
         If Constants.Sales.Registry.SetDefaultSalesControllingPerson.Value AndAlso IsRelatedToSalesControlling() Then
-            CType(Properties("SalesDocument_Controlling_Personnel_ID"), BusinessProperty).RequiresValue = True
+            Properties("SalesDocument_Controlling_Personnel_ID").RequiresValue = True
         End If
 
         ' Adds one menu entry per member of the Lines group, keyed by prefix plus GUID.

@@ -82,36 +82,36 @@ Namespace SalesPurchaseBase.Documents
                 Dim hasPositions2 As Boolean = HasPositions
                 ' Once accounting-relevant lines exist, the header fields that the lines were
                 ' priced and booked with are locked.
-                CType(Properties(m_Prefix & "Document_Language_Dimension_ID"), BusinessProperty).ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_Language_Dimension_ID").ReadOnly = hasPositions2
                 ' Account, company and site lock only when they already hold a value, so an empty
                 ' one can still be filled in.
-                CType(Properties(m_Prefix & "Document_Account_ID"), BusinessProperty).ReadOnly = hasPositions2 AndAlso Not Properties(m_Prefix & "Document_Account_ID").IsEmpty
-                CType(Properties(m_Prefix & "Document_Company_ID"), BusinessProperty).ReadOnly = hasPositions2 AndAlso Not Properties(m_Prefix & "Document_Company_ID").IsEmpty
-                CType(Properties(m_Prefix & "Document_CompanySite_ID"), BusinessProperty).ReadOnly = hasPositions2 AndAlso Not Properties(m_Prefix & "Document_CompanySite_ID").IsEmpty
-                CType(Properties(m_Prefix & "Document_Taxcode_ID"), BusinessProperty).ReadOnly = hasPositions2
-                CType(Properties(m_Prefix & "Document_Currency_ID"), BusinessProperty).ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_Account_ID").ReadOnly = hasPositions2 AndAlso Not Properties(m_Prefix & "Document_Account_ID").IsEmpty
+                Properties(m_Prefix & "Document_Company_ID").ReadOnly = hasPositions2 AndAlso Not Properties(m_Prefix & "Document_Company_ID").IsEmpty
+                Properties(m_Prefix & "Document_CompanySite_ID").ReadOnly = hasPositions2 AndAlso Not Properties(m_Prefix & "Document_CompanySite_ID").IsEmpty
+                Properties(m_Prefix & "Document_Taxcode_ID").ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_Currency_ID").ReadOnly = hasPositions2
                 ' The rate stays editable only while there are no lines and the document currency
                 ' differs from Document_CC_Currency_ID.
-                CType(Properties(m_Prefix & "Document_Input_CurrencyRate"), BusinessProperty).ReadOnly = hasPositions2 OrElse CLng(Properties(m_Prefix & "Document_CC_Currency_ID").Value) = CLng(Properties(m_Prefix & "Document_Currency_ID").Value)
-                CType(Properties(m_Prefix & "Document_PrizeGroup_Dimension_ID"), BusinessProperty).ReadOnly = hasPositions2
-                CType(Properties(m_Prefix & "Document_Discount"), BusinessProperty).ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_Input_CurrencyRate").ReadOnly = hasPositions2 OrElse CLng(Properties(m_Prefix & "Document_CC_Currency_ID").Value) = CLng(Properties(m_Prefix & "Document_Currency_ID").Value)
+                Properties(m_Prefix & "Document_PrizeGroup_Dimension_ID").ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_Discount").ReadOnly = hasPositions2
 
-                CType(Properties(m_Prefix & "Document_Project_ID"), BusinessProperty).ReadOnly = hasPositions2
-                CType(Properties(m_Prefix & "Document_CostUnit_ID"), BusinessProperty).ReadOnly = hasPositions2
-                CType(Properties(m_Prefix & "Document_ProfitCenter_Dimension_ID"), BusinessProperty).ReadOnly = hasPositions2
-                CType(Properties(m_Prefix & "Document_BusinessUnit_Dimension_ID"), BusinessProperty).ReadOnly = hasPositions2
-                CType(Properties(m_Prefix & "Document_Controlling_Personnel_ID"), BusinessProperty).ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_Project_ID").ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_CostUnit_ID").ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_ProfitCenter_Dimension_ID").ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_BusinessUnit_Dimension_ID").ReadOnly = hasPositions2
+                Properties(m_Prefix & "Document_Controlling_Personnel_ID").ReadOnly = hasPositions2
 
                 ' Each address field is editable only after its account has been chosen.
-                CType(Properties(m_Prefix & "Document_AddressDocumentTo"), BusinessProperty).ReadOnly = Properties(m_Prefix & "Document_Account_ID").IsEmpty
-                CType(Properties(m_Prefix & "Document_AddressDocumentCopyTo"), BusinessProperty).ReadOnly = Properties(m_Prefix & "Document_AddressDocumentCopyTo_Account_ID").IsEmpty
-                CType(Properties(m_Prefix & "Document_AddressInvoiceTo"), BusinessProperty).ReadOnly = Properties(m_Prefix & "Document_AddressInvoiceTo_Account_ID").IsEmpty
-                CType(Properties(m_Prefix & "Document_AddressDeliveryNoteTo"), BusinessProperty).ReadOnly = Properties(m_Prefix & "Document_AddressDeliveryNoteTo_Account_ID").IsEmpty
+                Properties(m_Prefix & "Document_AddressDocumentTo").ReadOnly = Properties(m_Prefix & "Document_Account_ID").IsEmpty
+                Properties(m_Prefix & "Document_AddressDocumentCopyTo").ReadOnly = Properties(m_Prefix & "Document_AddressDocumentCopyTo_Account_ID").IsEmpty
+                Properties(m_Prefix & "Document_AddressInvoiceTo").ReadOnly = Properties(m_Prefix & "Document_AddressInvoiceTo_Account_ID").IsEmpty
+                Properties(m_Prefix & "Document_AddressDeliveryNoteTo").ReadOnly = Properties(m_Prefix & "Document_AddressDeliveryNoteTo_Account_ID").IsEmpty
 
                 ' A saved document numbered from a dropdown number range keeps its company,
                 ' because SetAutoNumber draws the number with a filter on that company ID.
                 If Properties(m_Prefix & "Document_Number").ContentType = PropertyInfo.ContentType.ctManagedValue AndAlso ID <> 0 Then
-                    CType(Properties(m_Prefix & "Document_Company_ID"), BusinessProperty).ReadOnly = True
+                    Properties(m_Prefix & "Document_Company_ID").ReadOnly = True
                 End If
             End If
         End Sub

@@ -220,7 +220,7 @@ Namespace SalesPurchaseBase.Documents
                         ' Negative row indexes get no tooltip.
                         If qtt.RowIndex >= 0 Then
                             If qtt.ColumnName = Prefix & "DocumentItem_Checked" Then
-                                strTooltip = CStr(tg.InnerTable.GetValueAsString(qtt.RowIndex, "NonCheckableReason"))
+                                strTooltip = tg.InnerTable.GetValueAsString(qtt.RowIndex, "NonCheckableReason")
                             End If
                         End If
                         If strTooltip <> "" Then

@@ -174,7 +174,7 @@ Namespace Catalogs.Export.Dialog
         Protected Overrides Sub OnLayout()
             If Me.Visible = True AndAlso Not Host Is Nothing Then
                 For Each controlName As String In m_ControlsVisibility.Keys
-                    Dim ctl As OblaTec.BW2Browser.Forms.Control = Host.Control(CType(controlName, String))
+                    Dim ctl As OblaTec.BW2Browser.Forms.Control = Host.Control(controlName)
                     ctl.Visible = CType(m_ControlsVisibility(controlName), Boolean)
                 Next
 

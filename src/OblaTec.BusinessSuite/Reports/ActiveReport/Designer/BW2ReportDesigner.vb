@@ -55,7 +55,7 @@ Namespace Reports.ActiveReport.Designer
         Public Sub CreateReport()
             MyBase.NewReport()
 
-            Dim sr = DirectCast(Report, GrapeCity.ActiveReports.SectionReport)
+            Dim sr = Report
             sr.PageSettings.Orientation = PageOrientation.Portrait
             sr.PageSettings.PaperKind = PaperKind.A4
             ' This must run after PaperKind is set, because PaperWidth follows the paper size. For
@@ -72,7 +72,7 @@ Namespace Reports.ActiveReport.Designer
             ElseIf MItemKey = "Section.GroupSection" Then
                 Dim i As Integer = 0
                 Dim esr As GrapeCity.ActiveReports.SectionReport
-                esr = DirectCast(Report, GrapeCity.ActiveReports.SectionReport)
+                esr = Report
                 For k As Integer = 0 To esr.Sections.Count - 1
                     Select Case esr.Sections(k).Type
                         Case SectionType.GroupHeader

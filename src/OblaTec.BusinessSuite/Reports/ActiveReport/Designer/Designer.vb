@@ -1087,7 +1087,7 @@ Namespace Reports.ActiveReport.Designer
                 m_ListStyleClasses.Clear()
                 m_ListStyleClasses.Add("", "")
 
-                Dim rep As SectionReport = CType(m_Designer.Report, SectionReport)
+                Dim rep As SectionReport = m_Designer.Report
 
                 For I As Integer = 0 To rep.StyleSheet.Count - 1
                     Dim StyleName As String = rep.StyleSheet(I).Name
@@ -1215,7 +1215,7 @@ Namespace Reports.ActiveReport.Designer
 
             ListItems.Add("", "")
 
-            Dim rep As SectionReport = CType(m_Designer.Report, SectionReport)
+            Dim rep As SectionReport = m_Designer.Report
             For I As Integer = 0 To rep.StyleSheet.Count - 1
                 Dim Name As String = rep.StyleSheet(I).Name
                 ListItems.Add(Name, Name)
@@ -2035,7 +2035,7 @@ Namespace Reports.ActiveReport.Designer
         End Sub
 
         Private Sub LoadSpecialSettings()
-            Dim report As SectionReport = CType(m_Designer.Report, SectionReport)
+            Dim report As SectionReport = m_Designer.Report
             ' Wraps the loaded report so its additional properties can be saved with it in
             ' SaveReport.
             m_SpecialSettings = New SpecialSettings(Me.ReportEngine, report)
@@ -2147,7 +2147,7 @@ Namespace Reports.ActiveReport.Designer
                 ' controls' fonts.
                 QueryFontLists(mi)
 
-                Dim s As GrapeCity.ActiveReports.SectionReportModel.Style = CType(Me.InnerDesigner.Report, SectionReport).StyleSheet(StyleName)
+                Dim s As GrapeCity.ActiveReports.SectionReportModel.Style = Me.InnerDesigner.Report.StyleSheet(StyleName)
 
                 ' A style without an alignment is shown as left-aligned.
                 If s.Alignment Is Nothing Then
@@ -2184,7 +2184,7 @@ Namespace Reports.ActiveReport.Designer
 
             ' A label outside any section is not converted. The edit panel is closed and the user
             ' is told to place it inside a section.
-            If OblaTec.BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindSection(CType(Me.m_Designer.Report, GrapeCity.ActiveReports.SectionReport), Ctrl) Is Nothing Then
+            If OblaTec.BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindSection(Me.m_Designer.Report, Ctrl) Is Nothing Then
                 CloseEditLayout()
                 Me.MsgBox("CreatePageInfoInSection", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Else
@@ -2235,7 +2235,7 @@ Namespace Reports.ActiveReport.Designer
         ''' Collects existing main page-info names once, so numbering in AddPageInfo skips them.
         ''' </summary>
         Private Sub LoadPageInfoControlsNames()
-            Dim rep As SectionReport = CType(m_Designer.Report, SectionReport)
+            Dim rep As SectionReport = m_Designer.Report
 
             For Sec As Integer = 0 To rep.Sections.Count - 1
                 Dim Sect As Section = rep.Sections(Sec)
@@ -2279,7 +2279,7 @@ Namespace Reports.ActiveReport.Designer
         Private Sub UpdatePageInfoBounds(ByVal CtrlName As String, ByVal NewBounds As RectangleF)
 
             If Me.IsMainPageInfoControl(CtrlName) Then
-                Dim Ctrl As Label = CType(BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindControl(CType(Me.m_Designer.Report, GrapeCity.ActiveReports.SectionReport), CtrlName), Label)
+                Dim Ctrl As Label = CType(BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindControl(Me.m_Designer.Report, CtrlName), Label)
 
                 EditPageInfo.UpdateBounds(m_Designer, Ctrl, NewBounds)
             End If
@@ -2288,7 +2288,7 @@ Namespace Reports.ActiveReport.Designer
         Private Sub UpdatePageInfoBounds(ByVal CtrlName As String, ByVal NewPoint As PointF)
 
             If Me.IsMainPageInfoControl(CtrlName) Then
-                Dim Ctrl As Label = CType(BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindControl(CType(Me.m_Designer.Report, GrapeCity.ActiveReports.SectionReport), CtrlName), Label)
+                Dim Ctrl As Label = CType(BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindControl(Me.m_Designer.Report, CtrlName), Label)
                 ' A move keeps the current size: moving a 2 x 0.25 label to (1, 3) gives bounds
                 ' (1, 3, 2, 0.25).
                 Dim NewBounds As New RectangleF(NewPoint, Ctrl.Size)
@@ -2301,7 +2301,7 @@ Namespace Reports.ActiveReport.Designer
         Private Sub UpdatePageInfoBounds(ByVal CtrlName As String, ByVal NewSize As SizeF)
 
             If Me.IsMainPageInfoControl(CtrlName) Then
-                Dim Ctrl As Label = CType(BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindControl(CType(Me.m_Designer.Report, GrapeCity.ActiveReports.SectionReport), CtrlName), Label)
+                Dim Ctrl As Label = CType(BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindControl(Me.m_Designer.Report, CtrlName), Label)
                 ' A resize keeps the current location.
                 Dim NewBounds As New RectangleF(Ctrl.Location, NewSize)
 
@@ -2314,7 +2314,7 @@ Namespace Reports.ActiveReport.Designer
         ''' any other control does nothing here.
         ''' </summary>
         Private Sub DeletePageInfo(ByVal CtrlName As String)
-            Dim objControl As ARControl = BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindControl(CType(Me.InnerDesigner.Report, GrapeCity.ActiveReports.SectionReport), CtrlName)
+            Dim objControl As ARControl = BusinessSuite.Reports.ActiveReport.Reports.ReportBase.FindControl(Me.InnerDesigner.Report, CtrlName)
 
             If objControl IsNot Nothing Then
 

@@ -451,10 +451,10 @@ Namespace Reports.ActiveReport.Designer
             ' Keys are Int32 positions 0 to 3. Item 0, Left, is preselected when nothing has been
             ' loaded yet.
             Dim ListItems As New BW2Browser.Tools.ListItems(True)
-            ListItems.Add(CType(0, Int32), "Left")
-            ListItems.Add(CType(1, Int32), "Center")
-            ListItems.Add(CType(2, Int32), "Right")
-            ListItems.Add(CType(3, Int32), "Justify")
+            ListItems.Add(0, "Left")
+            ListItems.Add(1, "Center")
+            ListItems.Add(2, "Right")
+            ListItems.Add(3, "Justify")
             ListItems.Item(0).Selected = True
             Properties("Alignment").ListItems = ListItems
         End Sub
@@ -466,9 +466,9 @@ Namespace Reports.ActiveReport.Designer
             Properties.Add("VerticalAlignment", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
             Dim ListItems As New BW2Browser.Tools.ListItems(True)
-            ListItems.Add(CType(0, Int32), "Top")
-            ListItems.Add(CType(1, Int32), "Middle")
-            ListItems.Add(CType(2, Int32), "Bottom")
+            ListItems.Add(0, "Top")
+            ListItems.Add(1, "Middle")
+            ListItems.Add(2, "Bottom")
             ListItems.Item(0).Selected = True
             Properties("VerticalAlignment").ListItems = ListItems
         End Sub
@@ -480,9 +480,9 @@ Namespace Reports.ActiveReport.Designer
             Properties.Add("TextJustify", BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
 
             Dim ListItems As New BW2Browser.Tools.ListItems(True)
-            ListItems.Add(CType(0, Int32), "Auto")
-            ListItems.Add(CType(1, Int32), "Distribute")
-            ListItems.Add(CType(2, Int32), "DistributeAllLines")
+            ListItems.Add(0, "Auto")
+            ListItems.Add(1, "Distribute")
+            ListItems.Add(2, "DistributeAllLines")
             ListItems.Item(0).Selected = True
             Properties("TextJustify").ListItems = ListItems
         End Sub
@@ -550,10 +550,10 @@ Namespace Reports.ActiveReport.Designer
 
             Dim ListItems As New OblaTec.BW2Browser.Tools.ListItems(True)
             ' Key 0 has an empty caption and is the preselected entry.
-            ListItems.Add(CType(0, Int32), "")
-            ListItems.Add(CType(1, Int32), "BeforePrint")
-            ListItems.Add(CType(2, Int32), "AfterPrint")
-            ListItems.Add(CType(3, Int32), "BeforeAfterPrint")
+            ListItems.Add(0, "")
+            ListItems.Add(1, "BeforePrint")
+            ListItems.Add(2, "AfterPrint")
+            ListItems.Add(3, "BeforeAfterPrint")
             ListItems.Item(0).Selected = True
             Properties("NewPage").ListItems = ListItems
         End Sub
@@ -563,10 +563,10 @@ Namespace Reports.ActiveReport.Designer
 
             Dim ListItems As New OblaTec.BW2Browser.Tools.ListItems(True)
             ' Same keys as NewPage. Key 0 has an empty caption and is preselected.
-            ListItems.Add(CType(0, Int32), "")
-            ListItems.Add(CType(1, Int32), "BeforePrint")
-            ListItems.Add(CType(2, Int32), "AfterPrint")
-            ListItems.Add(CType(3, Int32), "BeforeAfterPrint")
+            ListItems.Add(0, "")
+            ListItems.Add(1, "BeforePrint")
+            ListItems.Add(2, "AfterPrint")
+            ListItems.Add(3, "BeforeAfterPrint")
             ListItems.Item(0).Selected = True
             Properties("NewColumn").ListItems = ListItems
         End Sub
@@ -578,12 +578,12 @@ Namespace Reports.ActiveReport.Designer
             Properties.Add(Prefix & "LineStyle", OblaTec.BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True, OblaTec.BW2Browser.Infos.PropertyInfo.ContentType.ctNormal)
             Dim LineStyles As New OblaTec.BW2Browser.Tools.ListItems(True)
             ' Keys are Int32 positions 0 to 5. Transparent is preselected.
-            LineStyles.Add(CType(0, Int32), "Transparent")
-            LineStyles.Add(CType(1, Int32), "Solid")
-            LineStyles.Add(CType(2, Int32), "Dash")
-            LineStyles.Add(CType(3, Int32), "Dot")
-            LineStyles.Add(CType(4, Int32), "DashDot")
-            LineStyles.Add(CType(5, Int32), "DashDotDot")
+            LineStyles.Add(0, "Transparent")
+            LineStyles.Add(1, "Solid")
+            LineStyles.Add(2, "Dash")
+            LineStyles.Add(3, "Dot")
+            LineStyles.Add(4, "DashDot")
+            LineStyles.Add(5, "DashDotDot")
             LineStyles.Item(0).Selected = True
             Properties(Prefix & "LineStyle").ListItems = LineStyles
 
@@ -617,7 +617,7 @@ Namespace Reports.ActiveReport.Designer
         Private Function IsTranslateable(PropertyName As String) As Boolean
             If PropertyName <> "" Then
                 If PropertyName.EndsWith("_ID") OrElse PropertyName.EndsWith("_BOID") Then
-                    If BW2Browser.BusinessObjects.BusinessProperties.GetPropertyDatatype(CType(m_Designer, Designer).GetDataType(PropertyName)) = BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID Then
+                    If BW2Browser.BusinessObjects.BusinessProperties.GetPropertyDatatype(m_Designer.GetDataType(PropertyName)) = BW2Browser.BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID Then
                         Return True
                     End If
                 End If
@@ -684,7 +684,7 @@ Namespace Reports.ActiveReport.Designer
                     ' last-level object are added.
                     If InStr(TranslationField, "\") <= 0 Then
                         If m_Designer IsNot Nothing Then
-                            AddCachedFields(CType(m_Designer, Designer).ReportEngine.ReportBusinessObjectID, ListItems)
+                            AddCachedFields(m_Designer.ReportEngine.ReportBusinessObjectID, ListItems)
                         End If
                     Else
                         Dim CacheLevels() As Int64 = Me.Portal.Cache.GetTranslationTree(TranslationField).GetLastLevelBOIDs
@@ -838,10 +838,10 @@ Namespace Reports.ActiveReport.Designer
             ' Name, size, bold, italic and underline are also passed to the designer. Strikeout
             ' reaches only the control's font below.
             If m_Designer IsNot Nothing Then
-                CType(m_Designer, Designer).ChangeReportFont(FontName, FontSize)
-                CType(m_Designer, Designer).QueryReportFontStyle(FontStyle.Bold, FontBold)
-                CType(m_Designer, Designer).QueryReportFontStyle(FontStyle.Italic, FontItalic)
-                CType(m_Designer, Designer).QueryReportFontStyle(FontStyle.Underline, FontUnderline)
+                m_Designer.ChangeReportFont(FontName, FontSize)
+                m_Designer.QueryReportFontStyle(FontStyle.Bold, FontBold)
+                m_Designer.QueryReportFontStyle(FontStyle.Italic, FontItalic)
+                m_Designer.QueryReportFontStyle(FontStyle.Underline, FontUnderline)
             End If
 
             ' The bits match System.Drawing.FontStyle: Bold 1, Italic 2, Underline 4, Strikeout 8.

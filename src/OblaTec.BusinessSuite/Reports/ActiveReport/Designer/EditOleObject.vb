@@ -54,8 +54,8 @@ Namespace Reports.ActiveReport.Designer
         Properties("BackColor").ManagedValue = m_Control.BackColor
         ' Alignment and SizeMode are held as Integers and cast back to their enums when changed.
         Properties("Alignment").ManagedValue = CInt(m_Control.PictureAlignment)
-        Properties("Class").ManagedValue = CStr(m_Control.Class)
-        Properties("Hyperlink").ManagedValue = CStr(m_Control.HyperLink)
+        Properties("Class").ManagedValue = m_Control.Class
+        Properties("Hyperlink").ManagedValue = m_Control.HyperLink
         Properties("SizeMode").ManagedValue = CInt(m_Control.SizeMode)
       Finally
         m_IgnorePropertyChange = False

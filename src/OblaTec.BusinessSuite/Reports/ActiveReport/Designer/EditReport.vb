@@ -302,8 +302,8 @@ Namespace Reports.ActiveReport.Designer
                 m_IgnorePropertyChange = True
                 m_Control = CType(Control, ReportFooter)
                 Properties("NewPage").ManagedValue = CType(m_Control.NewPage, Integer)
-                Properties("KeepTogether").ManagedValue = CType(m_Control.KeepTogether, Boolean)
-                Properties("PrintAtBottom").ManagedValue = CType(m_Control.PrintAtBottom, Boolean)
+                Properties("KeepTogether").ManagedValue = m_Control.KeepTogether
+                Properties("PrintAtBottom").ManagedValue = m_Control.PrintAtBottom
             Finally
                 m_IgnorePropertyChange = False
             End Try

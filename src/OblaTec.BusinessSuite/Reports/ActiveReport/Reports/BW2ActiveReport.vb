@@ -191,7 +191,7 @@ Friend Class BW2ActiveReport
     ''' </summary>
     Private Sub ResetSectionData(SectionName As String)
         ' A Nothing result is skipped, so a layout without this section is not an error here.
-        Dim Section As Section = CType(Me.Sections.Item(SectionName), Section)
+        Dim Section As Section = Me.Sections.Item(SectionName)
 
         If Not Section Is Nothing Then
             For Each Control As ARControl In Section.Controls
@@ -257,7 +257,7 @@ Friend Class BW2ActiveReport
                     ' GroupHeader4 and 16384 for GroupHeader15. Ancestor parts come from the
                     ' current Fields values, not from what those headers last printed. A missing
                     ' ancestor, or one with no part, adds nothing.
-                    Dim PartBookmark As String = GetBookmark(CType(Sections.Item("GroupHeader" & I.ToString), Section))
+                    Dim PartBookmark As String = GetBookmark(Sections.Item("GroupHeader" & I.ToString))
                     If Not PartBookmark = "" Then
                         If Not Bookmark = "" Then Bookmark &= "\"
                         Bookmark &= PartBookmark

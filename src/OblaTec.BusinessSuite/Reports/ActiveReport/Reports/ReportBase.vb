@@ -1266,7 +1266,7 @@ Namespace Reports.ActiveReport.Reports
                     End While
 
                     ' Load Subreport user filter selection
-                    Dim OldMultiSelectFilter As Table = CType(ust.GetTable("SelectedSubReportFilters"), Table)
+                    Dim OldMultiSelectFilter As Table = ust.GetTable("SelectedSubReportFilters")
                     If OldMultiSelectFilter IsNot Nothing Then
                         Dim SelectedFilters As New Hashtable
                         For i As Integer = 0 To OldMultiSelectFilter.RowCount - 1

@@ -96,7 +96,7 @@ Namespace Reports.SpreadSheet.Reports
                 ' Setup failures become a ReportException. Its text is the translated message with
                 ' the report file name filled in, followed by the original error.
                 Throw New ReportException(Replace(m_RE.BusinessItem.GetCaptionByKey("BW2CouldNotLoadReport"), _
-                                                  "[{FileName}]", CStr(m_RE.ReportFile)) & vbNewLine & _
+                                                  "[{FileName}]", m_RE.ReportFile) & vbNewLine & _
                                           ex.Message)
             Finally
                 CurrentThread.CurrentCulture = Culture

@@ -322,14 +322,14 @@ Namespace Sales.Documents.Items
                 ' An unsaved document or parent still holds a ResolveID, so there is no numeric ID
                 ' to query yet.
                 If TypeOf DocumentProperty.Value IsNot ResolveID Then
-                    DocumentID = CLng(DocumentProperty.ValueAsInt64)
+                    DocumentID = DocumentProperty.ValueAsInt64
                     If DocumentID Then
                         Dim ParentProperty As OblaTec.BW2Browser.BusinessObjects.BusinessProperty
                         Dim ParentID As Long
                         'Checks if Parent_ID has been set at all
                         ParentProperty = Properties("SalesDocumentItem_Parent_SalesDocumentItem_ID")
                         If TypeOf ParentProperty.Value IsNot ResolveID Then
-                            ParentID = CLng(ParentProperty.ValueAsInt64)
+                            ParentID = ParentProperty.ValueAsInt64
                         End If
 
                         Dim sqlstatement As String = Nothing

@@ -879,7 +879,7 @@ WHERE {Prefix}DocumentItem_ID = {ItemID}")
             ' product query joins such a variant to itself. In that case, or when variant items
             ' are ignored, only the product text is used.
             If productId = productVariantId OrElse captionHandlingId = Constants.Sales.Dimensions.CaptionHandlingIgnoreVariantItem.Id Then
-                Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productDescription, CStr(customerDescription)}, True, True)
+                Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productDescription, customerDescription}, True, True)
             Else
                 Try
                     ' Only the variant text is converted to RTF. A failed conversion drops just
@@ -898,11 +898,11 @@ WHERE {Prefix}DocumentItem_ID = {ItemID}")
                 ' the variant text before the product text. Any other handling gives product text,
                 ' then variant text.
                 If captionHandlingId = Constants.Sales.Dimensions.CaptionHandlingReplacedItem.Id Then
-                    Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productVariantDescription, CStr(customerDescription)}, True, True)
+                    Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productVariantDescription, customerDescription}, True, True)
                 ElseIf captionHandlingId = Constants.Sales.Dimensions.CaptionHandlingPlacedAheadOfItem.Id Then
-                    Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productVariantDescription, productDescription, CStr(customerDescription)}, True, True)
+                    Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productVariantDescription, productDescription, customerDescription}, True, True)
                 Else
-                    Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productDescription, productVariantDescription, CStr(customerDescription)}, True, True)
+                    Return Nortavex.Controls.FormattedTextConverter.MergeRtfContent({productDescription, productVariantDescription, customerDescription}, True, True)
                 End If
             End If
         End Function

@@ -90,7 +90,7 @@ Namespace Reports.ActiveReport.Reports.Financials
                 End If
                 ' Only the first master row receives the header values.
                 If TableMaster.RowCount > 0 Then
-                    TableMaster.SetValue(0, "Runtime_Account_Company_Name", Me.ReportEngine.GetItemTextMedium(CLng(m_AccountCompanyID)))
+                    TableMaster.SetValue(0, "Runtime_Account_Company_Name", Me.ReportEngine.GetItemTextMedium(m_AccountCompanyID))
                     TableMaster.SetValue(0, "Runtime_Balance_Interval", sInterval)
                     ' The "Per" caption is lowercased in the current culture and followed by the
                     ' VAT accounting date.

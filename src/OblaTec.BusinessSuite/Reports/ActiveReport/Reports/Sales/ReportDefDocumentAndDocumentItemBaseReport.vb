@@ -280,7 +280,7 @@ Namespace Reports.ActiveReport.Reports.Sales
                     End If
                     ' This sits outside the rate filter, so hidden 0% rows still add to the
                     ' displayed total.
-                    lRuntimeAmountTotalDisplay = CType(lRuntimeAmountTotalDisplay, Decimal) + CType(lCaptionTable.GetValue(lRowIndex, "AmountDisplay"), Decimal)
+                    lRuntimeAmountTotalDisplay = lRuntimeAmountTotalDisplay + CType(lCaptionTable.GetValue(lRowIndex, "AmountDisplay"), Decimal)
                 Next
             End If
 
