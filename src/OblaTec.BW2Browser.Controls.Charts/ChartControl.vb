@@ -1738,11 +1738,11 @@ Public Class ChartControl
         ' UpdateTimeScaleToolbar builds the key from CInt(m_TimeScale_Type), so these suffixes
         ' (0 Day, 1 Week, 2 Month, 3 Year, 4 WorkWeek) have to equal the AxisXType values.
         ' GetSelectedTimeScale and CheckReadOnlyToolbar use the same numbers.
-        aMenuItem.Add(GUID & "TimeScale_" & CInt(0).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.Day, GetCaptionByKey("Day"), "calendar_day", "")
-        aMenuItem.Add(GUID & "TimeScale_" & CInt(4).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.WorkWeek, ChartAxes.AxisXType.WorkWeek.ToString(), "calendar_workweek", "")
-        aMenuItem.Add(GUID & "TimeScale_" & CInt(1).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.Week, ChartAxes.AxisXType.Week.ToString(), "calendar_week", "")
-        aMenuItem.Add(GUID & "TimeScale_" & CInt(2).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.Month, ChartAxes.AxisXType.Month.ToString(), "calendar_month", "")
-        aMenuItem.Add(GUID & "TimeScale_" & CInt(3).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.Year, ChartAxes.AxisXType.Year.ToString(), "calendar_year", "")
+        aMenuItem.Add(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Day).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.Day, GetCaptionByKey("Day"), "calendar_day", "")
+        aMenuItem.Add(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.WorkWeek).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.WorkWeek, ChartAxes.AxisXType.WorkWeek.ToString(), "calendar_workweek", "")
+        aMenuItem.Add(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Week).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.Week, ChartAxes.AxisXType.Week.ToString(), "calendar_week", "")
+        aMenuItem.Add(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Month).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.Month, ChartAxes.AxisXType.Month.ToString(), "calendar_month", "")
+        aMenuItem.Add(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Year).ToString, CheckBoxMenuItem.CheckBoxStyle.CheckBox, m_TimeScale_Type = ChartAxes.AxisXType.Year, ChartAxes.AxisXType.Year.ToString(), "calendar_year", "")
 
         Toolbar.AddSeparator(m_CellIndex)
 
@@ -2133,20 +2133,20 @@ Public Class ChartControl
             Dim SelectedMenuItem As Tools.MenuItem
             SelectedMenuItem = Me.MenuItem(GUID & "DropDownMenuChooseTimeScale")
 
-            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(0).ToString) Then
-                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(0).ToString).Enabled = EnableOption
+            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Day).ToString) Then
+                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Day).ToString).Enabled = EnableOption
             End If
-            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(4).ToString) Then
-                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(4).ToString).Enabled = EnableOption
+            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.WorkWeek).ToString) Then
+                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.WorkWeek).ToString).Enabled = EnableOption
             End If
-            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(1).ToString) Then
-                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(1).ToString).Enabled = EnableOption
+            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Week).ToString) Then
+                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Week).ToString).Enabled = EnableOption
             End If
-            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(2).ToString) Then
-                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(2).ToString).Enabled = EnableOption
+            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Month).ToString) Then
+                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Month).ToString).Enabled = EnableOption
             End If
-            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(3).ToString) Then
-                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(3).ToString).Enabled = EnableOption
+            If SelectedMenuItem.KeyExists(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Year).ToString) Then
+                SelectedMenuItem.Item(GUID & "TimeScale_" & CInt(ChartAxes.AxisXType.Year).ToString).Enabled = EnableOption
             End If
         End If
 
@@ -2362,15 +2362,15 @@ Public Class ChartControl
     Private Function GetSelectedTimeScale(ByVal Key As String) As ChartAxes.AxisXType
 
         Select Case Key.Split("_"c)(1)
-            Case CInt(0).ToString
+            Case CInt(ChartAxes.AxisXType.Day).ToString
                 Return ChartAxes.AxisXType.Day
-            Case CInt(2).ToString
+            Case CInt(ChartAxes.AxisXType.Month).ToString
                 Return ChartAxes.AxisXType.Month
-            Case CInt(1).ToString
+            Case CInt(ChartAxes.AxisXType.Week).ToString
                 Return ChartAxes.AxisXType.Week
-            Case CInt(4).ToString
+            Case CInt(ChartAxes.AxisXType.WorkWeek).ToString
                 Return ChartAxes.AxisXType.WorkWeek
-            Case CInt(3).ToString
+            Case CInt(ChartAxes.AxisXType.Year).ToString
                 Return ChartAxes.AxisXType.Year
             Case Else
                 Return ChartAxes.AxisXType.Normal
