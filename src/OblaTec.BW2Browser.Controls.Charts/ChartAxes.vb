@@ -906,7 +906,7 @@ Public Class ChartAxes
                 Dim val As ArrayList = CType(item.Value, ArrayList)
                 Dim IsEqual As Integer = 0
                 For i As Integer = 0 To val.Count - 1
-                    If val(i).Equals(CType(Value(i), Object)) Then
+                    If val(i).Equals(Value(i)) Then
                         IsEqual += 1
                     End If
                 Next

@@ -2436,7 +2436,7 @@ Public Class ChartControl
 
             If (.MenuItemName = Me.GUID & "DatePicker") Then
 
-                CType(e, Forms.ControlEventArg).Handled = True
+                e.Handled = True
 
                 m_TimeScale_Date = .SelectedDate
 
