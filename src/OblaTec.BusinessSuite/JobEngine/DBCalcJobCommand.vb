@@ -432,8 +432,7 @@ Namespace JobEngine
 
                 Dim rs As ResultSet = dbs.Execute()
 
-                Dim t As Table = rs.GetTable("Key")
-                Return t
+                Return rs.GetTable("Key")
             End Using
 
         End Function

@@ -2419,9 +2419,7 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         ''' </summary>
         Public ReadOnly Property HasSubscribers(fromID As Long) As Boolean
             Get
-                Dim b As Boolean = True
-
-                Return b
+                Return True
             End Get
         End Property
 

@@ -213,16 +213,13 @@ Namespace Financials.Creditors
         ''' </summary>
         Public Shared Function CreateRefund(DocumentID As Long, sender As BusinessItem) As BusinessItem
 
-            Dim result = Refund.CreateRefundFromPurchaseDocument(DocumentID, sender)
-            Return result
+            Return Refund.CreateRefundFromPurchaseDocument(DocumentID, sender)
 
         End Function
 
         Private Function CreatePayment(InvoiceID As Long) As BusinessItem
 
-            Dim result = Payment.CreatePaymentFromPurchaseDocument(Portal, InvoiceID)
-
-            Return result
+            Return Payment.CreatePaymentFromPurchaseDocument(Portal, InvoiceID)
 
         End Function
 

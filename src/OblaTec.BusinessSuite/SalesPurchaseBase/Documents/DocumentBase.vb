@@ -206,8 +206,7 @@ Namespace SalesPurchaseBase.Documents
                                 "WHERE SalesDocumentItem_SalesDocument_ID = {0}" & vbCrLf &
                                 "AND SalesDocumentItem_Parent_SalesDocumentItem_ID {1}",
                                 Me.ID, If(parentItemId = 0, " IS NULL", " = " & parentItemId))
-            Dim valueToReturn As Double = CDbl(Portal.GetTableNoCacheUpdate(strSql).GetValue(0, 0))
-            Return valueToReturn
+            Return CDbl(Portal.GetTableNoCacheUpdate(strSql).GetValue(0, 0))
         End Function
 
         Public Function GetAccountBusinessObjectInfo() As BusinessObjectInfo

@@ -136,8 +136,7 @@ Namespace SalesPurchaseBase.Documents
         Public Overridable Function GetAttachmentErsFileName(biDoc As DocumentBase) As String
             ' Relies on the name produced above ending in ".pdf", e.g. "Invoice 1001.pdf" becomes
             ' "Invoice 1001 QR.pdf".
-            Dim file = GetAttachmentFileName(biDoc).Replace(".pdf", " QR.pdf")
-            Return file
+            Return GetAttachmentFileName(biDoc).Replace(".pdf", " QR.pdf")
         End Function
         Protected Function GetBusinessObjectCaption(biDoc As DocumentBase) As String
             Dim sFile As String = ""
