@@ -561,8 +561,8 @@ Namespace Personnels
             Catch
             End Try
             Try
-                Dim tgtms As TreeGrid = DirectCast(Host.Control("TGTeams"), TreeGrid)
-                If tgtms IsNot Nothing Then tgtms.RefreshData()
+                Dim tgTeams As TreeGrid = DirectCast(Host.Control("TGTeams"), TreeGrid)
+                If tgTeams IsNot Nothing Then tgTeams.RefreshData()
             Catch
             End Try
             Try

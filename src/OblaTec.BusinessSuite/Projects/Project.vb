@@ -69,9 +69,9 @@ Namespace Projects
                     ' 1. Convert The Project
 
                     Dim projectBoInfo As OblaTec.BW2Browser.Infos.BusinessObjectInfo = dbs.Portal.ConfigurationInfo.BusinessObjectInfos("35b92f66-a54c-4fc5-adc1-47789c0ad549")
-                    Dim oppprtunityBoInfo As OblaTec.BW2Browser.Infos.BusinessObjectInfo = dbs.Portal.ConfigurationInfo.BusinessObjectInfos("35d57a62-5a05-4d02-8e3d-84d21c016c66")
+                    Dim opportunityBoInfo As OblaTec.BW2Browser.Infos.BusinessObjectInfo = dbs.Portal.ConfigurationInfo.BusinessObjectInfos("35d57a62-5a05-4d02-8e3d-84d21c016c66")
 
-                    Me.ConvertToOpportunity(dbs, projectBoInfo, oppprtunityBoInfo)
+                    Me.ConvertToOpportunity(dbs, projectBoInfo, opportunityBoInfo)
 
                     ' 2. Execute the commands.
 

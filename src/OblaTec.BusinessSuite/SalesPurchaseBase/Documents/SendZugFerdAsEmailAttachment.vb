@@ -91,8 +91,8 @@ Namespace SalesPurchaseBase.Documents
             Dim signedReportPath = System.IO.Path.Combine(tempDirectoryPath, identifier & ".pdf")
 
             Try
-                Dim reportSdSigningSerivce = ContainerFactory.GetItem(Of Nortavex.DigitalSignature.IDigitalSigningServiceFactory)(Nothing).GetDigitalSigningService(signingPortal.User.UniqueId)
-                reportSdSigningSerivce.SignPDF(reportFileName, signedReportPath)
+                Dim reportSigningService = ContainerFactory.GetItem(Of Nortavex.DigitalSignature.IDigitalSigningServiceFactory)(Nothing).GetDigitalSigningService(signingPortal.User.UniqueId)
+                reportSigningService.SignPDF(reportFileName, signedReportPath)
                 ' Overwriting the original means the later attachments carry the signed version.
                 System.IO.File.Copy(signedReportPath, reportFileName, True)
             Finally
