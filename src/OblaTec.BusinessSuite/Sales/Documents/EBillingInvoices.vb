@@ -15,7 +15,7 @@ Namespace Sales.Documents
         ''' Statuses 0 through 4 count as unfinished; they are kept as text so they can be joined
         ''' straight into the IN lists of both queries below.
         ''' </summary>
-        Private notFinalInvoiceStatuses As String() = {CByte(0).ToString(), CByte(1).ToString(), CByte(2).ToString(), CByte(3).ToString(), CByte(4).ToString()}
+        Private notFinalInvoiceStatuses As String() = {CByte(InvoiceStatus.Created).ToString(), CByte(InvoiceStatus.Sent).ToString(), CByte(InvoiceStatus.Signed).ToString(), CByte(InvoiceStatus.Returned).ToString(), CByte(InvoiceStatus.Delivered).ToString()}
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
             Menus.Add("UpdateInvoiceEBillingStatus", "UpdateEBillingInvoiceStatus", "refresh", "")
