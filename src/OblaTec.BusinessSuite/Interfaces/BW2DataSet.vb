@@ -100,14 +100,14 @@ Namespace Interfaces
 			Try
 				Return CDec(Tables(0).Rows(Row)(Column))
 			Catch
-				Return CDec(0)
+				Return 0
 			End Try
 		End Function
 		Public Function GetDecimal(ByVal TableName As String, ByVal Row As Integer, Column As String) As Decimal
 			Try
 				Return CDec(Tables(TableName).Rows(Row)(Column))
 			Catch
-				Return CDec(0)
+				Return 0
 			End Try
 		End Function
 

@@ -141,7 +141,7 @@ Namespace Reports
                         Case "EditReport"
                             EditReport(ReportID)
                         Case "ShowReport"
-                            Dim Engine As New ReportEngine(CType(Me, BusinessObjects.BusinessItem), ReportID, False, False)
+                            Dim Engine As New ReportEngine(Me, ReportID, False, False)
                             Try
                                 Engine.PreviewReport()
                             Catch ex As Exception

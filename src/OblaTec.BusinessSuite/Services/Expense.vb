@@ -555,7 +555,7 @@ Namespace Services
                                                             "WHERE DocumentLink_Item_ID = {0}" & vbCrLf &
                                                             "AND EXISTS (SELECT 1 FROM terpAccountingSourceDocuments WHERE " &
                                                             "AccountingSourceDocument_Document_ID = DocumentLink_Document_ID)", ItemID)
-                Dim aStreamBasedInfo As Infos.StreamBasedInfo = CType(BOI, Infos.StreamBasedInfo)
+                Dim aStreamBasedInfo As Infos.StreamBasedInfo = BOI
                 Dim aResult As Tools.Table() = aStreamBasedInfo.Portal.GetTables(New String() {aStatusSQL, aDocumentsSQL})
 
                 Dim aServiceStatus As Int64 = aResult(0).GetValueAsInt64(0, "Service_Status_Dimension_ID")

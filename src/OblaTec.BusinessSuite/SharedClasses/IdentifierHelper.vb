@@ -123,7 +123,7 @@ Public Class IdentifierHelper
 	Protected Overridable Sub OnAfterCreateIdentifier(ByVal DBS As OblaTec.BW2Browser.Database.DBScript, ByVal Code As String, ByVal ItemID As OblaTec.BW2Browser.BusinessObjects.ResolveID, ByVal BOGUID As String)
 		' Keyed by code alone, so a second parent with the same code gets the first identifier
 		' found here.
-		m_htCreatedIdentifiers(CObj(Code)) = CObj(ItemID)
+		m_htCreatedIdentifiers(Code) = ItemID
 	End Sub
 
 	Private Function CreateIdentifierInner(ByVal DBS As OblaTec.BW2Browser.Database.DBScript, ByVal ParentID As Object, ByVal Key As String, ByVal Caption As String) As Object
@@ -133,9 +133,9 @@ Public Class IdentifierHelper
 			' ignored.
 			If DefaultFillCode = True Then
 				BItem.Properties("Dimension_Code").ManagedValue = Key
-				If Caption = "" Then BItem.Properties("Caption_Caption" & DefaultLanguageCode).ManagedValue = CObj(DefaultCaption) Else OnSetIdentifierCaption(BItem, Caption)
+				If Caption = "" Then BItem.Properties("Caption_Caption" & DefaultLanguageCode).ManagedValue = DefaultCaption Else OnSetIdentifierCaption(BItem, Caption)
 			Else
-				BItem.Properties("Caption_Caption" & DefaultLanguageCode).ManagedValue = CObj(Key)
+				BItem.Properties("Caption_Caption" & DefaultLanguageCode).ManagedValue = Key
 			End If
 
 			' Numbers, ResolveIDs and Nothing are stored as given. Any other value is read as a
@@ -143,7 +143,7 @@ Public Class IdentifierHelper
 			If IsNumeric(ParentID) OrElse TypeOf ParentID Is OblaTec.BW2Browser.BusinessObjects.ResolveID OrElse ParentID Is Nothing Then
 				BItem.Properties("Dimension_Parent_Dimension_ID").ManagedValue = ParentID
 			Else
-				BItem.Properties("Dimension_Parent_Dimension_ID").ManagedValue = CType(New OblaTec.BW2Browser.BusinessObjects.ResolveID(New Nortavex.ObjectModel.ItemUniqueId(CStr(ParentID)), True), Object)
+				BItem.Properties("Dimension_Parent_Dimension_ID").ManagedValue = New OblaTec.BW2Browser.BusinessObjects.ResolveID(New Nortavex.ObjectModel.ItemUniqueId(CStr(ParentID)), True)
 			End If
 			BItem.SaveAndCloseToDBScript(DBS, False)
 			Dim NewItemID As OblaTec.BW2Browser.BusinessObjects.ResolveID = New OblaTec.BW2Browser.BusinessObjects.ResolveID(BItem.UniqueId, True)
@@ -178,7 +178,7 @@ Public Class IdentifierHelper
 				If TypeOf FirstItemID Is OblaTec.BW2Browser.BusinessObjects.ResolveID Then
 					BItem.Properties("ItemAdditionalRelation_Item_ID").Value = FirstItemID
 				Else
-					BItem.Properties("ItemAdditionalRelation_Item_ID").Value = CType(New OblaTec.BW2Browser.BusinessObjects.ResolveID(New Nortavex.ObjectModel.ItemUniqueId(CStr(FirstItemID)), True), Object)
+					BItem.Properties("ItemAdditionalRelation_Item_ID").Value = New OblaTec.BW2Browser.BusinessObjects.ResolveID(New Nortavex.ObjectModel.ItemUniqueId(CStr(FirstItemID)), True)
 				End If
 			End If
 
@@ -188,7 +188,7 @@ Public Class IdentifierHelper
 				If TypeOf SecondItemID Is OblaTec.BW2Browser.BusinessObjects.ResolveID Then
 					BItem.Properties("ItemAdditionalRelation_Related_Item_ID").Value = SecondItemID
 				Else
-					BItem.Properties("ItemAdditionalRelation_Related_Item_ID").Value = CType(New OblaTec.BW2Browser.BusinessObjects.ResolveID(New Nortavex.ObjectModel.ItemUniqueId(CStr(SecondItemID)), True), Object)
+					BItem.Properties("ItemAdditionalRelation_Related_Item_ID").Value = New OblaTec.BW2Browser.BusinessObjects.ResolveID(New Nortavex.ObjectModel.ItemUniqueId(CStr(SecondItemID)), True)
 				End If
 			End If
 
@@ -203,8 +203,8 @@ Public Class IdentifierHelper
 		Dim oResult As Object = Nothing
 
 		' Finds only identifiers created by this instance.
-		If m_htCreatedIdentifiers.ContainsKey(CObj(Code)) = True Then
-			oResult = m_htCreatedIdentifiers(CObj(Code))
+		If m_htCreatedIdentifiers.ContainsKey(Code) = True Then
+			oResult = m_htCreatedIdentifiers(Code)
 		End If
 		Return oResult
 	End Function
@@ -261,13 +261,13 @@ Public Class IdentifierHelper
 			If ParentID <> 0 Then
 				' The filter is removed in Finally, because the same table is searched again for
 				' other codes.
-				tb.Filters.Add(tb.Columns.Column(ParentPropName).Index, OblaTec.BW2Browser.Tools.FilterOperator.Equal, CObj(ParentID), False, False)
+				tb.Filters.Add(tb.Columns.Column(ParentPropName).Index, OblaTec.BW2Browser.Tools.FilterOperator.Equal, ParentID, False, False)
 				tb.Filters.Filter()
 			End If
 			' A code is matched first, and only then a caption in the default language.
-			Dim k As Integer = tb.GetRowIndex(CObj(Code), "Dimension_Code")
+			Dim k As Integer = tb.GetRowIndex(Code, "Dimension_Code")
 			If k <= -1 Then
-				k = tb.GetRowIndex(CObj(Code), "Caption_Caption" & DefaultLanguageCode)
+				k = tb.GetRowIndex(Code, "Caption_Caption" & DefaultLanguageCode)
 			End If
 			If k > -1 Then Return CType(tb.GetValue(k, "Dimension_ID"), Long)
 		Finally

@@ -19,10 +19,10 @@ Public Class OverviewPurchaseDocumentItems
     Protected Overrides Sub OnControlEvent(sender As BW2Browser.Forms.Control, e As BW2Browser.Forms.ControlEventArg)
         If e.Name = "MenuItem.OpenItem" Then
             e.Handled = True
-            Dim PurchaseID As Long = CLng(0)
-            Dim PurchaseBOID As Long = CLng(0)
-            Dim PurchaseItemID As Long = CLng(0)
-            Dim PurchaseItemBOID As Long = CLng(0)
+            Dim PurchaseID As Long = 0
+            Dim PurchaseBOID As Long = 0
+            Dim PurchaseItemID As Long = 0
+            Dim PurchaseItemBOID As Long = 0
             Dim TG As BW2Browser.Controls.TreeGrid = CType(sender, BW2Browser.Controls.TreeGrid)
             Dim RowIndex As Integer = TG.GetRowIndex(TG.SelectedItemID)
             PurchaseID = TG.InnerTable.GetValue(Of Long)(RowIndex, "PurchaseDocumentItem_PurchaseDocument_ID")

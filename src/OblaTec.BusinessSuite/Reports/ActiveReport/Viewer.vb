@@ -1215,7 +1215,7 @@ Namespace Reports.ActiveReport
                     Return CType(enumerator.Current, Int64)
                 End If
             End While
-            Return CType(-1, Int64)
+            Return -1
         End Function
 
         ''' <summary>

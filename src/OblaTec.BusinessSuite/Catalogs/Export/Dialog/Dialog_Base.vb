@@ -208,7 +208,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportExactDate").Value, DateTime)
             End Get
             Set(Value As DateTime)
-                Me.Properties("Runtime_ExportExactDate").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportExactDate").Value = Value
             End Set
         End Property
 
@@ -217,7 +217,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportModifiedItems").Value, Boolean)
             End Get
             Set(Value As Boolean)
-                Me.Properties("Runtime_ExportModifiedItems").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportModifiedItems").Value = Value
             End Set
         End Property
 
@@ -231,7 +231,7 @@ Namespace Catalogs.Export.Dialog
 
                     Select Case m_Range
                         Case Range.FromCurrent, Range.OnlyCurrent
-                            Me.Properties("Runtime_ExportRangeGUID").Value = CType(GetRangeGUID(m_Range), Object)
+                            Me.Properties("Runtime_ExportRangeGUID").Value = GetRangeGUID(m_Range)
                     End Select
                 End If
             End Set
@@ -319,7 +319,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportFilesPath").Value, String)
             End Get
             Set(Value As String)
-                Me.Properties("Runtime_ExportFilesPath").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportFilesPath").Value = Value
             End Set
         End Property
 
@@ -328,7 +328,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportPicturesPath").Value, String)
             End Get
             Set(Value As String)
-                Me.Properties("Runtime_ExportPicturesPath").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportPicturesPath").Value = Value
             End Set
         End Property
 
@@ -337,7 +337,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportFromDirectory").Value, Boolean)
             End Get
             Set(Value As Boolean)
-                Me.Properties("Runtime_ExportFromDirectory").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportFromDirectory").Value = Value
             End Set
         End Property
 
@@ -391,7 +391,7 @@ Namespace Catalogs.Export.Dialog
 
             ' An empty result from the chooser leaves the stored path as it was.
             If strPath <> "" Then
-                Me.Properties(PropName).Value = CType(strPath, Object)
+                Me.Properties(PropName).Value = strPath
             End If
         End Sub
 
@@ -539,7 +539,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportStructure").Value, Boolean)
             End Get
             Set(Value As Boolean)
-                Me.Properties("Runtime_ExportStructure").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportStructure").Value = Value
             End Set
         End Property
 
@@ -548,7 +548,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportTranslations").Value, Boolean)
             End Get
             Set(Value As Boolean)
-                Me.Properties("Runtime_ExportTranslations").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportTranslations").Value = Value
             End Set
         End Property
 
@@ -557,7 +557,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportPictures").Value, Boolean)
             End Get
             Set(Value As Boolean)
-                Me.Properties("Runtime_ExportPictures").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportPictures").Value = Value
             End Set
         End Property
 
@@ -593,7 +593,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportStructure").Value, Boolean)
             End Get
             Set(Value As Boolean)
-                Me.Properties("Runtime_ExportStructure").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportStructure").Value = Value
             End Set
         End Property
 
@@ -602,7 +602,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportDefaultSettings").Value, Boolean)
             End Get
             Set(Value As Boolean)
-                Me.Properties("Runtime_ExportDefaultSettings").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportDefaultSettings").Value = Value
             End Set
         End Property
 
@@ -611,7 +611,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportData").Value, Boolean)
             End Get
             Set(Value As Boolean)
-                Me.Properties("Runtime_ExportData").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportData").Value = Value
             End Set
         End Property
 
@@ -620,7 +620,7 @@ Namespace Catalogs.Export.Dialog
                 Return CType(Me.Properties("Runtime_ExportAdditionalPictures").Value, Boolean)
             End Get
             Set(Value As Boolean)
-                Me.Properties("Runtime_ExportAdditionalPictures").Value = CType(Value, Object)
+                Me.Properties("Runtime_ExportAdditionalPictures").Value = Value
             End Set
         End Property
     End Class
@@ -671,7 +671,7 @@ Namespace Catalogs.Export.Dialog
                                 dlgItm.Properties("Note_Topic_Dimension_ID").Value = Me.Properties("Runtime_JournalTopic_Dimension_ID").Value
                                 dlgItm.Properties("Note_Personnel_ID").Value = Me.Properties("Runtime_JournalPersonnel_ID").Value
                                 dlgItm.Properties("Note_Date").Value = Me.Properties("Runtime_JournalCreationDate").Value
-                                dlgItm.Properties("Note_Subject").Value = CType(strSubject, Object)
+                                dlgItm.Properties("Note_Subject").Value = strSubject
                                 dlgItm.Properties("Note_Text").Value = Me.Properties("Runtime_JournalText").Value
                                 dlgItm.SaveAndClose()
                             Finally

@@ -205,7 +205,7 @@ Friend Class SpecialSettings
             If additionalPropertiesElement Is Nothing Then
                 XMLDoc.XMLDocument.DocumentElement.AppendChild(newElement)
             Else
-                XMLDoc.XMLDocument.DocumentElement.ReplaceChild(newElement, CType(additionalPropertiesElement, Xml.XmlNode))
+                XMLDoc.XMLDocument.DocumentElement.ReplaceChild(newElement, additionalPropertiesElement)
             End If
 
             'set the layout as text

@@ -170,7 +170,7 @@ Namespace SalesPurchaseBase.Documents.Items
 					Dim tg As TreeGrid = CType(Me.Parent.Host.Control(If(IsSalesPrefix, "TGSalesDocumentItems", "TGPositions")), TreeGrid)
 					If tg IsNot Nothing Then
 						tg.RefreshData()
-						tg.AddToHierarchy(CType(Me, OblaTec.BW2Browser.BusinessObjects.BusinessItem))
+						tg.AddToHierarchy(Me)
 						added = True
 					End If
 				End If

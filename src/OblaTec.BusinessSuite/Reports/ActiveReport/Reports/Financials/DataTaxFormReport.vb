@@ -114,7 +114,7 @@ Namespace Reports.ActiveReport.Reports.Financials
             Catch ex As Exception
                 ' A failure is only logged. The report still renders, with only the formula
                 ' columns added before the failure.
-                ReportEngine.Portal.Trace.Log(ex, TryCast(Me, Object))
+                ReportEngine.Portal.Trace.Log(ex, Me)
             End Try
         End Sub
     End Class
