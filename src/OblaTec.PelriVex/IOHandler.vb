@@ -340,8 +340,7 @@ Public Class IOHandler
                 Dim args() As Object = New Object() {buf, App, portal.Guid, params}
                 Dim method As New ServerRPC.MethodCall()
                 method.Configure(params("class"), sFunctionName, params("objectid"), args)
-                Dim ret As String = CStr(method.Invoke(rpcReq))
-                Return ret
+                Return CStr(method.Invoke(rpcReq))
             End If
         End If
         Throw New BW2Exception("Unknown function call")
