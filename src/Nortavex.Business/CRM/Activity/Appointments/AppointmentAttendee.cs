@@ -32,19 +32,19 @@ namespace Nortavex.Business.CRM.Activity.Appointments {
 
         /// <summary>
         /// Attendees are equal when their related items match; when both have no related item and
-        /// this one has an email, the emails are compared, case-sensitive. UniqueId is not used.
+        /// either one has an email, the emails are compared, case-sensitive. UniqueId is not used.
         /// </summary>
         public bool Equals(AppointmentAttendee other) {
             if(other == null) { 
                 return false;
             }
 
-            if(this.RelatedItemUniqueId == other.RelatedItemUniqueId) {
-                return true;
+            if(this.RelatedItemUniqueId.IsEmpty && other.RelatedItemUniqueId.IsEmpty && (!string.IsNullOrEmpty(this.Email) || !string.IsNullOrEmpty(other.Email))) {
+                return string.Equals(this.Email, other.Email);
             }
 
-            if(this.RelatedItemUniqueId.IsEmpty && other.RelatedItemUniqueId.IsEmpty && !string.IsNullOrEmpty(this.Email)) {
-                return string.Equals(this.Email, other.Email);
+            if(this.RelatedItemUniqueId == other.RelatedItemUniqueId) {
+                return true;
             }
 
             return false;
