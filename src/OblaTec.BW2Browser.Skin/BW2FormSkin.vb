@@ -138,6 +138,9 @@ Public Class BW2FormSkin
         m_Font = New Font("Tahoma", 8, FontStyle.Regular)
         m_SunPen = New Pen(ColorAndStyle.Darken(m_BaseColor, 1.2F))
         m_ShadowPen = New Pen(ColorAndStyle.Darken(m_BaseColor, 0.65F))
+        If m_TitleSeparateLinePen IsNot Nothing Then
+            m_TitleSeparateLinePen.Dispose()
+        End If
         m_TitleSeparateLinePen = New Pen(Color.LightGray, 1)
         m_BackgroundBrush = New SolidBrush(m_BaseColor)
         m_FontBrush = New SolidBrush(Color.Black)
@@ -385,7 +388,9 @@ Public Class BW2FormSkin
 
         ' Width and height are reduced by 1 because a 1 px pen outline covers one pixel beyond
         ' the rectangle's right and bottom edges.
-        g.DrawRectangle(New Pen(m_BorderColor), New Rectangle(rect.X, rect.Y, rect.Width - 1, rect.Height - 1))
+        Using borderPen As New Pen(m_BorderColor)
+            g.DrawRectangle(borderPen, New Rectangle(rect.X, rect.Y, rect.Width - 1, rect.Height - 1))
+        End Using
     End Sub
 
     Public Overridable Sub DrawBackground(ByVal g As Graphics, ByVal clientRect As Rectangle, _
