@@ -81,7 +81,7 @@ Public Class Caption
       ' The icons match when both are missing, or by Equals when this one is set. A set icon never
       ' matches a missing one.
       Dim iconEqual = (If(Me.Icon Is Nothing AndAlso p.Icon Is Nothing, True, If(Me.Icon IsNot Nothing, Me.Icon.Equals(p.Icon), False)))
-      Return (MyBase.Equals(obj) AndAlso iconEqual AndAlso Me.Caption.Equals(p.Caption))
+      Return (MyBase.Equals(obj) AndAlso iconEqual AndAlso String.Equals(Me.Caption, p.Caption))
     End Function
   End Class
 End Class
