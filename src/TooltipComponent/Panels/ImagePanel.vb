@@ -50,7 +50,7 @@ Public Class ImagePanel
       End If
 
       Dim p = DirectCast(obj, Params)
-      Return (MyBase.Equals(obj) AndAlso Me.Image.Equals(p.Image))
+      Return (MyBase.Equals(obj) AndAlso Object.Equals(Me.Image, p.Image))
     End Function
   End Class
 End Class
