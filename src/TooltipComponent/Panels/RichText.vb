@@ -30,7 +30,10 @@ Public Class RichText
   Friend Sub AdjustSize(maxWidth As Integer)
     ' For example, a MaxWidth of 70 on a working area 1920 pixels wide gives 1344.
     Dim workingWidth = CInt(Screen.GetWorkingArea(m_RTFBox).Width * 0.01 * maxWidth)
-    Dim measured = m_RTFBox.CreateGraphics().MeasureString(m_RTFBox.Text, m_RTFBox.Font, workingWidth)
+    Dim measured As SizeF
+    Using g = m_RTFBox.CreateGraphics()
+      measured = g.MeasureString(m_RTFBox.Text, m_RTFBox.Font, workingWidth)
+    End Using
     ' The width is set first, with a provisional height of 15, so that character positions follow
     ' the final wrapping.
     m_RTFBox.Size = New Size(CInt(measured.Width), 15)
