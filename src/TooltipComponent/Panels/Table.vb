@@ -346,6 +346,8 @@ Namespace Panels
 #Region "Private fields"
 
 		Private m_Columns As List(Of ColumnStyle)
+		Private m_HeaderFont As System.Drawing.Font
+		Private m_HeaderFontSource As System.Drawing.Font
 #End Region
 
 #Region "Public properties"
@@ -360,6 +362,14 @@ Namespace Panels
 #Region "Constructor"
 		Public Sub New(tooltip As Tooltip)
 			MyBase.New(tooltip)
+		End Sub
+
+		Protected Overrides Sub Dispose(disposing As Boolean)
+			MyBase.Dispose(disposing)
+			If disposing AndAlso m_HeaderFont IsNot Nothing Then
+				m_HeaderFont.Dispose()
+				m_HeaderFont = Nothing
+			End If
 		End Sub
 #End Region
 
@@ -444,7 +454,11 @@ Namespace Panels
 		Private Sub OnFillHeader(header As List(Of HeaderCell), ByRef widths As Integer())
 			' The header font is the panel font in bold; column fonts are not applied to the
 			' header.
-			Dim headerFont As System.Drawing.Font = New System.Drawing.Font(Me.Font, System.Drawing.FontStyle.Bold)
+			If m_HeaderFont Is Nothing OrElse Not Me.Font.Equals(m_HeaderFontSource) Then
+				m_HeaderFont = New System.Drawing.Font(Me.Font, System.Drawing.FontStyle.Bold)
+				m_HeaderFontSource = Me.Font
+			End If
+			Dim headerFont As System.Drawing.Font = m_HeaderFont
 			For i = 0 To m_Columns.Count - 1
 				Dim ctrl As System.Windows.Forms.Control = Nothing
 				If i < header.Count Then
