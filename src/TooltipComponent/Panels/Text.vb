@@ -43,7 +43,10 @@ Public Class Text
 
   Private Sub AdjustSize(maxWidth As Double)
     ' Giving MeasureString a width limit wraps the text and returns the wrapped height.
-    Dim measured = m_Caption.CreateGraphics().MeasureString(m_Caption.Text, m_Caption.Font, CInt(Screen.GetWorkingArea(m_Caption).Width * maxWidth - m_Caption.Padding.Horizontal))
+    Dim measured As SizeF
+    Using g As Graphics = m_Caption.CreateGraphics()
+      measured = g.MeasureString(m_Caption.Text, m_Caption.Font, CInt(Screen.GetWorkingArea(m_Caption).Width * maxWidth - m_Caption.Padding.Horizontal))
+    End Using
     measured.Width += m_Caption.Padding.Horizontal + m_Caption.Margin.Horizontal
     ' CInt rounds to the nearest value, so the extra pixel covers a height that was rounded down.
     measured.Height += m_Caption.Padding.Vertical + m_Caption.Margin.Vertical + 1
@@ -70,7 +73,7 @@ Public Class Text
         Return False
       End If
       Dim p = DirectCast(obj, Params)
-      Return (MyBase.Equals(obj) AndAlso Me.Text.Equals(p.Text) AndAlso Me.MaxWidth.Equals(p.MaxWidth))
+      Return (MyBase.Equals(obj) AndAlso String.Equals(Me.Text, p.Text) AndAlso Me.MaxWidth.Equals(p.MaxWidth))
     End Function
   End Class
 End Class
