@@ -447,6 +447,8 @@ Public Class Tooltip
             End If
             m_AssociatedControls.Remove(control)
             m_ControlsOrder.Remove(control)
+            RemoveHandler control.MouseEnter, AddressOf OnControlMouseEnter
+            RemoveHandler control.MouseLeave, AddressOf OnMouseLeave
         End If
 
         m_AssociatedControls.Add(control, params)
@@ -685,9 +687,9 @@ Public Class Tooltip
                     m_Params.Clear()
                 End If
 
-                m_CurrentControl = Nothing
                 ' Hide calls Form.Hide, so the form is disposed only afterwards.
                 Hide()
+                m_CurrentControl = Nothing
 
                 If m_Form IsNot Nothing Then
                     m_Form.Dispose()
