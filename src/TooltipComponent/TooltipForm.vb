@@ -131,14 +131,13 @@ Public Class TooltipForm
     End Sub
 
     Public Sub Init()
-        ' Padding.All is -1 when the sides differ. The rounded and balloon styles then start from
-        ' -1 rather than from the per-side values.
+        ' The rounded and balloon styles add half the radius to each side of the tooltip padding.
         Dim tooltipPadding As Padding = m_Tooltip.Padding
 
         If m_Tooltip.Style = TooltipStyle.Balloon Then
             ' Example: All = 4 and radius 4 give CInt(4 + 2.0) = 6 on every side. With a Bottom
             ' anchor and a tip size of 10, Top becomes 16.
-            tooltipPadding = New Padding(CInt(tooltipPadding.All + (m_Radius / 2)))
+            tooltipPadding = New Padding(CInt(tooltipPadding.Left + (m_Radius / 2)), CInt(tooltipPadding.Top + (m_Radius / 2)), CInt(tooltipPadding.Right + (m_Radius / 2)), CInt(tooltipPadding.Bottom + (m_Radius / 2)))
 
             ' The tip is drawn on the side opposite the anchor name. Extra padding goes on that
             ' side so the content never sits over the tip.
@@ -155,7 +154,7 @@ Public Class TooltipForm
 
             Me.Padding = tooltipPadding
         ElseIf m_Tooltip.Style = TooltipStyle.Rounded Then
-            Me.Padding = New Padding(CInt(tooltipPadding.All + (m_Radius / 2)))
+            Me.Padding = New Padding(CInt(tooltipPadding.Left + (m_Radius / 2)), CInt(tooltipPadding.Top + (m_Radius / 2)), CInt(tooltipPadding.Right + (m_Radius / 2)), CInt(tooltipPadding.Bottom + (m_Radius / 2)))
         Else
             Me.Padding = tooltipPadding
         End If
@@ -184,6 +183,7 @@ Public Class TooltipForm
                 m_Path.AddArc(0, Height - (m_Radius * 2) - 1, m_Radius * 2, m_Radius * 2, 90, 90)
                 m_Path.CloseFigure()
             ElseIf m_Tooltip.Style = TooltipStyle.Balloon Then
+                m_Path.Dispose()
                 m_Path = GetBalloonPath()
             End If
         End If
@@ -273,6 +273,7 @@ Public Class TooltipForm
     End Sub
 
     Public Sub Reset()
+        If m_Path IsNot Nothing Then m_Path.Dispose()
         m_Path = Nothing
 
         ' Rectangle needs no clipping. Other styles clip the window to the outline.
@@ -297,6 +298,7 @@ Public Class TooltipForm
         p.Widen(m_BorderPen)
 
         Dim r As New Region(p)
+        p.Dispose()
         r.Union(path)
 
         Return r
