@@ -155,7 +155,6 @@ Namespace Utils
 
 		Protected Overrides Sub OnLinkClicked(e As System.Windows.Forms.LinkClickedEventArgs)
 			MyBase.OnLinkClicked(e)
-			MsgBox(e.LinkText)
 		End Sub
 
 		''' <summary>
