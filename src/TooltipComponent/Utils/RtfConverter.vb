@@ -32,9 +32,9 @@ Namespace Utils
 		End Sub
 
 		Private Shared Sub AddSimpleSubstitution(tag As String, rtfCode As String)
-			' The opening pattern matches any tag whose name starts with this letter, attributes
+			' The opening pattern matches a tag with exactly this name, attributes
 			' included.
-			m_Substitutions.Add(New Regex("<" & tag & ".*?>", RegexOptions.IgnoreCase Or RegexOptions.Compiled), rtfCode & " ")
+			m_Substitutions.Add(New Regex("<" & tag & "\b[^>]*>", RegexOptions.IgnoreCase Or RegexOptions.Compiled), rtfCode & " ")
 			m_Substitutions.Add(New Regex("</" & tag & ">", RegexOptions.IgnoreCase Or RegexOptions.Compiled), rtfCode & "0 ")
 		End Sub
 
@@ -43,12 +43,13 @@ Namespace Utils
 				Dim sb As New StringBuilder("\rtf1\ansi\ansicpg1252\deff0\deflang1033")
 				sb.AppendFormat("{{\fonttbl{{\f0\fnil\fcharset0 {0};}}}}", m_Font.Name)
 				' \fs is in half points, e.g. 9pt becomes \fs18.
-				sb.AppendFormat("\fs{0}", CInt(m_Font.SizeInPoints * 2))
+				sb.AppendFormat("\fs{0} ", CInt(m_Font.SizeInPoints * 2))
 				Return sb.ToString()
 			End Get
 		End Property
 
 		Public Function FromHTML(html As String) As String
+			html = html.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")
 			For Each pair As KeyValuePair(Of Regex, String) In m_Substitutions
 				html = pair.Key.Replace(html, pair.Value)
 			Next
