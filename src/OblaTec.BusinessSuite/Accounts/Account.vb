@@ -224,7 +224,8 @@ Namespace Accounts
 
 			'#1299 synchronize geocoordinates if postal address was changed
 			Dim anyAddressDataChanged = (Properties("Account_Street").HasChanged OrElse Properties("Account_City").HasChanged _
-				OrElse Properties("Account_Country_Dimension_ID").HasChanged OrElse Properties("Account_HouseNumber").HasChanged)
+				OrElse Properties("Account_Country_Dimension_ID").HasChanged OrElse Properties("Account_HouseNumber").HasChanged _
+				OrElse Properties("Account_PostalCode").HasChanged)
 
 			' Outside interactive sessions, coordinate changes never count as manual edits. An
 			' address change then always queues a new geocoding request.
