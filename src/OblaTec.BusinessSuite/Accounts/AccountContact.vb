@@ -299,7 +299,7 @@ AND ContactRecipientRole_DeliveryDocumentType_Dimension_ID IN ({String.Join(",",
                         UpdatePersonnelPropertySQL &= personnelpropname & "=" & CDec(bp.Value)
                     ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tInteger OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tInteger OrElse bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal Then
                         If UpdatePersonnelPropertySQL <> "" Then UpdatePersonnelPropertySQL &= ","
-                        UpdatePersonnelPropertySQL &= personnelpropname & "=" & CInt(bp.Value)
+                        UpdatePersonnelPropertySQL &= personnelpropname & "=" & CLng(bp.Value)
                     ElseIf bp.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tID Then
                         If UpdatePersonnelPropertySQL <> "" Then UpdatePersonnelPropertySQL &= ","
                         UpdatePersonnelPropertySQL &= personnelpropname & "=" & CLng(bp.Value)
