@@ -23,6 +23,7 @@ Public Class AccountRelation
 
 				Case "AccountRelation_First_PersonnelContact_ID"
 					Properties("AccountRelation_First_Account_ID").Value = 0
+					Properties("AccountRelation_First_AccountContact_ID").Value = 0
 
 				Case "AccountRelation_Second_Account_ID", "AccountRelation_Second_AccountContact_ID"
 					Properties("AccountRelation_Second_PersonnelContact_ID").Value = 0
@@ -30,10 +31,12 @@ Public Class AccountRelation
 
 				Case "AccountRelation_Second_PersonnelContact_ID"
 					Properties("AccountRelation_Second_Account_ID").Value = 0
+					Properties("AccountRelation_Second_AccountContact_ID").Value = 0
 					Properties("AccountRelation_Personnel_ID").Value = 0
 
 				Case "AccountRelation_Personnel_ID"
 					Properties("AccountRelation_Second_Account_ID").Value = 0
+					Properties("AccountRelation_Second_AccountContact_ID").Value = 0
 					Properties("AccountRelation_Second_PersonnelContact_ID").Value = 0
 			End Select
 		End If
