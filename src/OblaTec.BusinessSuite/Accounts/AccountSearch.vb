@@ -422,13 +422,15 @@ Public Class AccountSearch
     ' so the next selection of the same key retries.
     If (m_CurrentSearchProviderKey Is Nothing) OrElse (Not m_CurrentSearchProviderKey.Equals(searchProvider)) Then
       Try
-        m_SearchProvider = m_SearchProviders(searchProvider)
-        m_SearchProvider.InitSearchSystem()
+        Dim provider As AccountsSearchProvider = m_SearchProviders(searchProvider)
+        provider.InitSearchSystem()
+        m_SearchProvider = provider
         m_SearchProvider.FoundAccounts.Clear() 'Delete the last search results         
         m_CurrentSearchProviderKey = searchProvider
         ' Reformats the entered phone in the newly active provider's format.
         Properties("Account_Phone").ManagedValue = m_SearchProvider.CorrectPhone(CStr(Properties("Account_Phone").Value))
-      Catch
+      Catch ex As Exception
+        MsgBox(ex.Message, "Prime", MessageBoxStyle.Critical)
       End Try
     End If
   End Sub
@@ -444,7 +446,7 @@ Public Class AccountSearch
   Protected Overrides Sub OnPropertyValidate(sender As BusinessProperty, ByRef NewValue As Object, ByRef cancel As Boolean)
     MyBase.OnPropertyValidate(sender, NewValue, cancel)
 
-    If sender.Name = "Account_Phone" Then
+    If sender.Name = "Account_Phone" AndAlso Not m_SearchProvider Is Nothing Then
       NewValue = m_SearchProvider.CorrectPhone(CType(NewValue, String))
     End If
   End Sub
