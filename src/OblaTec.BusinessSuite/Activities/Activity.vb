@@ -34,6 +34,8 @@ Namespace Activities
                             ' also run.
                             e.Handled = True
                             Application.Hourglass()
+                            Dim di As DeleteInfo = Nothing
+                            Dim s As Database.DBScript = Nothing
 
                             ' A failure stops the remaining batches. Batches already executed were
                             ' committed in their own transactions and stay deleted.
@@ -45,11 +47,11 @@ Namespace Activities
                                 ' With no selected IDs the loop is skipped and only the final,
                                 ' empty batch runs.
                                 SetProgress(GetCaptionByKey("Delete"), 0)
-                                Dim di As DeleteInfo = Portal.CreateDeleteInfo()
+                                di = Portal.CreateDeleteInfo()
                                 ' HardDelete makes this a permanent removal rather than a move to
                                 ' the recycle bin.
                                 di.HardDelete = True
-                                Dim s As Database.DBScript = Nothing
+                                di.CustomItem("SourceControl") = sender
                                 For i As Integer = 0 To aIDs.GetUpperBound(0)
                                     ' "/" is floating-point division in VB, so the fraction runs
                                     ' from 0 to just below 1. For example, with 120 items the
@@ -68,7 +70,9 @@ Namespace Activities
                                         Portal.PerformDeleteInfo(di, s)
                                         s.Execute()
                                         s.Dispose()
+                                        s = Nothing
                                         di.Dispose()
+                                        di = Nothing
                                         ' The replacement DeleteInfo repeats HardDelete so later
                                         ' batches are also removed permanently.
                                         di = Portal.CreateDeleteInfo()
@@ -84,6 +88,7 @@ Namespace Activities
                                 Portal.PerformDeleteInfo(di, s)
                                 s.Execute()
                                 s.Dispose()
+                                s = Nothing
 
                             Catch ex As BW2SecurityException
                                 MsgBox(ex.Message, "SecurityException", MessageBoxStyle.Exclamation)
@@ -94,6 +99,8 @@ Namespace Activities
                                 ' progress display are always reset.
                                 Application.EndHourglass()
                                 SetProgress("", -1)
+                                If s IsNot Nothing Then s.Dispose()
+                                If di IsNot Nothing Then di.Dispose()
                             End Try
                     End Select
             End Select
@@ -138,7 +145,7 @@ Namespace Activities
             ' This must run before the other values are read. For a recycled activity it writes
             ' the saved recycle properties into row 0 of the table.
             If CheckRecycleBinTable(t) Then
-                sbHtml.Append("<span style=""color=red"">")
+                sbHtml.Append("<span style=""color:red"">")
                 sbHtml.Append(HtmlEncode(CStr(t.GetValue("Activity_Subject"))))
                 sbHtml.Append(" (").Append(Web.HttpUtility.HtmlEncode(GetCaptionByKey("Activity_RecycleBin")))
                 ' MinValue means no recycle date, and the date part is then left out.
