@@ -24,6 +24,7 @@ Public Class ActivityBase
 
     Protected m_Pictures As Dictionary(Of String, Byte()) = Nothing
     Private m_PropertyChanging As Boolean = False
+    Private m_PicturesLoadFailed As Boolean = False
 
     Protected ReminderAsDuration As Boolean = True
 
@@ -50,6 +51,7 @@ Public Class ActivityBase
                             m_Pictures.Add(entry.Key, entry.Value)
                         Next
                     Catch ex As Exception
+                        m_PicturesLoadFailed = True
                         Portal.Trace.Log(ex, Me)
                     End Try
 
@@ -633,7 +635,7 @@ Public Class ActivityBase
     End Sub
 
     Protected Overrides Sub OnSaveInternal(dbs As DBScript, propertyResolver As Hashtable)
-        If Properties.Exists("Activity_EmbeddedPictures_Document_ID") AndAlso Properties("Activity_Remarks").HasChanged AndAlso m_Pictures IsNot Nothing Then
+        If Properties.Exists("Activity_EmbeddedPictures_Document_ID") AndAlso Properties("Activity_Remarks").HasChanged AndAlso m_Pictures IsNot Nothing AndAlso Not m_PicturesLoadFailed Then
 
             'Delete last hidden attachment
             Dim picAttachmentID As Int64 = Properties("Activity_EmbeddedPictures_Document_ID").Value
