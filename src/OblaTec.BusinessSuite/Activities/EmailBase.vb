@@ -3011,7 +3011,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
         For Each kvp As KeyValuePair(Of String, String) In mas
             If kvp.Key.Equals("Activity_Subject") Then
                 PreviewBase.HtmlAppendTableTitleStart(sb)
-                sb.Append(kvp.Value)
+                sb.Append(System.Web.HttpUtility.HtmlEncode(kvp.Value))
                 PreviewBase.HtmlAppendTableTitleEnd(sb)
             ElseIf kvp.Key.Equals("Activity_From") Then
                 PreviewBase.HtmlAppendTableRowStart(sb)
@@ -3077,7 +3077,7 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
         Dim buf As New Dictionary(Of String, String)
         buf.Add("Activity_Subject", CStr(table.GetValue("Activity_Subject")))
 
-        Dim fromAddress As String = CStr(table.GetValue("Activity_From"))
+        Dim fromAddress As String = System.Web.HttpUtility.HtmlEncode(CStr(table.GetValue("Activity_From")))
 
         Dim startDate As Date = CDate(table.GetValue(0, "Activity_DateStart"))
         Dim endDate As Date = CDate(table.GetValue(0, "Activity_DateEnd"))
@@ -3491,8 +3491,9 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
         Using DBS As DBScript = Portal.CreateDBScript()
             DBS.AddBeginTransaction()
             DBS.AddCommitAllTransactionsOnExecute()
-            DBS.AddSQL("DELETE FROM terpEmailsSent WHERE EmailSent_Address = @1 AND EmailSent_User_ID = @2",
-                       CStr(Properties("Activity_From").Value).ToLower(CultureInfo.InvariantCulture), teamId)
+            DBS.AddSQL("DELETE FROM terpEmailsSent WHERE EmailSent_Address = @1 AND EmailSent_User_ID IN (@2, @3)",
+                       GetMailAddress(CStr(Properties("Activity_From").Value)).ToLower(CultureInfo.InvariantCulture),
+                       teamId, CLng(Properties("Activity_AssignedTo_Personnel_ID").Value))
             DBS.Execute()
         End Using
     End Sub
