@@ -22,6 +22,7 @@ Namespace Activities
 		Public Event PropertyNeedsData As IRichContentItem.PropertyNeedsDataEventHandler Implements IRichContentItem.PropertyNeedsData
 
 		Protected m_Pictures As Dictionary(Of String, Byte()) = Nothing
+		Private m_PicturesLoadFailed As Boolean = False
 
 		''' <summary>
 		''' Loaded once on first access. A load failure is logged and leaves the dictionary empty,
@@ -41,6 +42,7 @@ Namespace Activities
 								m_Pictures.Add(embeddedPicture.Key, embeddedPicture.Value)
 							Next
 						Catch ex As Exception
+							m_PicturesLoadFailed = True
 							Portal.Trace.Log(ex, Me)
 						End Try
 					End If
@@ -193,9 +195,9 @@ Namespace Activities
 
 		
 		Protected Overrides Sub OnSaveInternal(dbs As DBScript, propertyResolver As Hashtable)
-			' Pictures are rewritten only when the body changed and the pictures were loaded or
-			' set. Otherwise the stored picture document is kept as it is.
-			If Properties.Exists("ActivityTemplate_EmbeddedPictures_Document_ID") AndAlso Properties("ActivityTemplate_Remarks").HasChanged AndAlso m_Pictures IsNot Nothing Then
+			' Pictures are rewritten only when the body changed and the pictures were loaded
+			' without error or set. Otherwise the stored picture document is kept as it is.
+			If Properties.Exists("ActivityTemplate_EmbeddedPictures_Document_ID") AndAlso Properties("ActivityTemplate_Remarks").HasChanged AndAlso m_Pictures IsNot Nothing AndAlso Not m_PicturesLoadFailed Then
 				Dim EmbeddedPicturesID As Int64 = Properties("ActivityTemplate_EmbeddedPictures_Document_ID").Value
 				Dim SQLRef As String
 
