@@ -18,6 +18,7 @@ Namespace Activities
 
         Private myCall As ITapiCall
         Private myLine As ITapiLine
+        Private ReadOnly callLock As New Object()
 
         Public Sub New(ByVal aLine As ITapiLine)
             Me.myLine = aLine
@@ -45,6 +46,7 @@ Namespace Activities
         End Sub
 
         Public Sub Answer() Implements IPhoneCallHandler.Answer
+            SyncLock callLock
             If Not myCall Is Nothing Then
                 If myCall.Features.CanAnswer Then
                     ' Runs asynchronously. Failures appear only in the trace from AnswerDelegate
@@ -56,6 +58,7 @@ Namespace Activities
             Else
                 ts.TraceEvent(TraceEventType.Warning, 1, "TAPI Call object should exist in order to be answered")
             End If
+            End SyncLock
         End Sub
 
         Private Sub AnswerDelegate(ByVal ar As IAsyncResult)
@@ -98,6 +101,7 @@ Namespace Activities
 
         Private Sub DisconnectDelegate(ByVal ar As IAsyncResult)
             Try
+                SyncLock callLock
                 If Not myCall Is Nothing Then
                     ' Once the call is completelly disconnected the call object should be released and disposed as no longer need to exist
                     myCall.EndDrop(ar)
@@ -106,12 +110,14 @@ Namespace Activities
                     myCall.Dispose()
                     myCall = Nothing
                 End If
+                End SyncLock
             Catch ex As Exception
                 ts.TraceEvent(TraceEventType.[Error], 1, "Failed to disconnect a call: {0}", ex)
             End Try
         End Sub
 
         Public Sub Hold() Implements IPhoneCallHandler.Hold
+            SyncLock callLock
             If Not myCall Is Nothing Then
                 If myCall.Features.CanHold Then
                     myCall.BeginHold(AddressOf HoldDelegate, Nothing)
@@ -121,6 +127,7 @@ Namespace Activities
             Else
                 ts.TraceEvent(TraceEventType.Warning, 1, "TAPI Call object should exist in order to be put on hold")
             End If
+            End SyncLock
         End Sub
 
         Private Sub HoldDelegate(ByVal ar As IAsyncResult)
@@ -135,6 +142,7 @@ Namespace Activities
         End Sub
 
         Public Sub UnHold() Implements IPhoneCallHandler.UnHold
+            SyncLock callLock
             If Not myCall Is Nothing Then
                 If myCall.Features.CanUnhold Then
                     myCall.BeginUnhold(AddressOf UnHoldDelegate, Nothing)
@@ -144,6 +152,7 @@ Namespace Activities
             Else
                 ts.TraceEvent(TraceEventType.Warning, 1, "TAPI Call object should exist in order to be unhold")
             End If
+            End SyncLock
         End Sub
 
         Private Sub UnHoldDelegate(ByVal ar As IAsyncResult)
@@ -172,6 +181,7 @@ Namespace Activities
 
         Private Sub RejectDelegate(ByVal ar As IAsyncResult)
             Try
+                SyncLock callLock
                 If Not myCall Is Nothing Then
                     ' When the incomming call rejecetd the CALL object should be disposed as it not longer needed
                     ' Call object not necessary exist even after call is closed because there is thread in back end
@@ -184,6 +194,7 @@ Namespace Activities
                     myCall.Dispose()
                     myCall = Nothing
                 End If
+                End SyncLock
             Catch ex As Exception
                 ts.TraceEvent(TraceEventType.[Error], 1, "Failed to reject a call: {0}", ex)
             End Try
@@ -193,6 +204,7 @@ Namespace Activities
             Get
                 ' Idle when there is no call or its state is not listed below.
                 Dim result = CallState.Idle
+                SyncLock callLock
                 If Not myCall Is Nothing Then
                     Select Case myCall.CallState
                         Case JulMar.Atapi.CallState.Accepted, JulMar.Atapi.CallState.Connected, JulMar.Atapi.CallState.Conferenced
@@ -214,6 +226,7 @@ Namespace Activities
 
                     End Select
                 End If
+                End SyncLock
                 Return result
             End Get
         End Property
