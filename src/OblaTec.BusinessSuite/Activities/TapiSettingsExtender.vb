@@ -42,7 +42,9 @@ Public Class TapiSettingsExtender
 
     Protected Overrides Sub OnClose(ByRef cancel As Boolean)
         MyBase.OnClose(cancel)
-        RemoveHandler CType(MyItem, SystemSolution.UserPlattformSettings).BeforeSaveSettings, AddressOf OnBeforeSaveSettings
+        If Not cancel Then
+            RemoveHandler CType(MyItem, SystemSolution.UserPlattformSettings).BeforeSaveSettings, AddressOf OnBeforeSaveSettings
+        End If
     End Sub
 
     Protected Overrides Sub OnLayout()
