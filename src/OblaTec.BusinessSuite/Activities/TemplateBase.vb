@@ -15,13 +15,14 @@ Namespace Activities
 		Protected Overrides Sub OnCreate()
 			MyBase.OnCreate()
 			' Only unsaved items get replacement statements and defaults. If
-			' SetReplacementStatements throws, SetDefaultValues is skipped, and creation still
-			' goes on.
+			' SetReplacementStatements throws, SetDefaultValues is skipped, the error is shown,
+			' and creation still goes on.
 			If ID = 0 Then
 				Try
 					SetReplacementStatements()
 					SetDefaultValues()
-				Catch
+				Catch ex As Exception
+					MyBase.MsgBox(ex.Message, "Prime", OblaTec.BW2Browser.Forms.MessageBoxStyle.Critical, OblaTec.BW2Browser.Forms.MessageBoxButtonStyle.OKOnly, Nothing, "")
 				End Try
 			End If
 		End Sub
