@@ -114,9 +114,8 @@ Public Class ExchangeConnectorTroubleshooting
                 script.AddBeginTransaction()
                 script.AddCommitAllTransactionsOnExecute()
 
-                ' Each run lowers each selected counter by exactly one, so 3 becomes 2. Run it
-                ' again to lower a counter further.
-                script.AddSQL("UPDATE terpExchangeMappings SET ExchangeMapping_FailedSyncAttempts = ExchangeMapping_FailedSyncAttempts - 1 " &
+                ' Each run sets each selected counter back to zero, so 3 becomes 0.
+                script.AddSQL("UPDATE terpExchangeMappings SET ExchangeMapping_FailedSyncAttempts = 0 " &
                               "WHERE ExchangeMapping_ID IN (" & String.Join(",", mappingNumbers) & ")")
 
                 script.Execute()
