@@ -93,7 +93,7 @@ Namespace Administration
 		Protected Overrides Sub OnControlEvent(ByVal sender As OblaTec.BW2Browser.Forms.Control, ByVal e As OblaTec.BW2Browser.Forms.ControlEventArg)
 			MyBase.OnControlEvent(sender, e)
 
-			If sender.Name = "TGGoogleSyncStates" AndAlso e.Name = "QueryMenuItemEnabled" Then
+			If sender.Name = "TGGoogleExportSyncStates" AndAlso e.Name = "QueryMenuItemEnabled" Then
 				If Me.tgSyncStates IsNot Nothing Then
 					' A negative position means the delete item is not in the toolbar yet, so it
 					' is added only once.
