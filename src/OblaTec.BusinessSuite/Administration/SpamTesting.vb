@@ -127,8 +127,11 @@ Public Class SpamTesting
                 If ex.ErrorCode = SocketErrorCode.WSATRY_AGAIN Then ' Host not found
                     result = False
                 ElseIf DNSLookupErrorIsSpam Then
-                    result = False
+                    result = True
+                    reason = "DNS lookup error"
                 End If
+            Catch ex As OperationCanceledException
+                Throw
             Catch ex As ArgumentNullException
                 result = True
                 reason = "internal error"
