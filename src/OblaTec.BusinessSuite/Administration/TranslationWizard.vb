@@ -111,11 +111,11 @@ Namespace Administration
 
                                          result = i.Ask(info)
                                      End Sub, Nothing)
-                ' Any answer other than Yes throws, which aborts the save.
+                ' Yes applies, No goes ahead without the edits, any other answer throws and aborts the save.
                 If result = YesNoCancelResult.Yes Then
                     ' Apply translations
                     ApplyTranslations()
-                Else
+                ElseIf result <> YesNoCancelResult.No Then
                     ' User cancel
                     Throw New BW2CancelledException("UserCancelled", Nothing)
                 End If
