@@ -155,8 +155,10 @@ Namespace Attributes
             AttributesQueryStm &= "FROM terpAttributesValues INNER JOIN terpAttributes ON AttributeValue_Attribute_ID = Attribute_ID "
             AttributesQueryStm &= "WHERE Attribute_ID IN (" & ColAttribIDs & ") AND AttributeValue_Item_ID IN (" & ColItemIDs & ")"
 
-            Dim AttribValuesTable As Table
-            AttribValuesTable = BItem.Portal.GetTable(AttributesQueryStm)
+            Dim AttribValuesTable As Table = Nothing
+            If ColAttribIDs <> "" AndAlso ColItemIDs <> "" Then
+                AttribValuesTable = BItem.Portal.GetTable(AttributesQueryStm)
+            End If
 
             For i As Integer = 0 To colAttributes.Count - 1
                 Dim stAttrib As Attribute = CType(colAttributes.GetByIndex(i), Attribute)
@@ -398,8 +400,11 @@ Namespace Attributes
                 pOrder += 1
             Next
 
-            DBS.Execute()
-            DBS.Dispose()
+            Try
+                DBS.Execute()
+            Finally
+                DBS.Dispose()
+            End Try
         End Sub
 
 #End Region
@@ -483,9 +488,9 @@ Namespace Attributes
                     BItem2.Properties("AttributeValue_Item_ID").Value = New ResolveID(New Global.Nortavex.ObjectModel.ItemUniqueId(NewItemGUID))
                     BItem2.Properties("AttributeValue_Value").Value = Value
                     If NewAttributes Is Nothing Then
-                        BItem2.Properties("AttributeValue_ItemAttribute_ID").Value = Tables(0).GetValue("ItemAttribute_ID")
+                        BItem2.Properties("AttributeValue_ItemAttribute_ID").Value = Tables(0).GetValue(i, "ItemAttribute_ID")
                     Else
-                        BItem2.Properties("AttributeValue_ItemAttribute_ID").Value = Tables(1).GetValue("ItemAttribute_ID")
+                        BItem2.Properties("AttributeValue_ItemAttribute_ID").Value = Tables(1).GetValue(i, "ItemAttribute_ID")
                     End If
 
                     ' The value is only queued on the caller's DBS, so nothing is written until
@@ -583,7 +588,7 @@ CleanUp:
                             ' The key joins the row and the column, as in "3¦||¦Color_ID". The
                             ' split below relies on the separator being 4 characters long.
                             coltmpAttributes.Add(i & "¦||¦" & Attrib, lID)
-                            If ItemsIDSList.IndexOf(colValue) < 0 Then
+                            If ("," & ItemsIDSList & ",").IndexOf("," & lID & ",") < 0 Then
                                 If ItemsIDSList = "" Then
                                     ItemsIDSList = lID
                                 Else
@@ -602,7 +607,9 @@ CleanUp:
                     Dim indexOfkey As Integer = stKey.IndexOf("¦||¦")
                     Dim stCaptionID As String = coltmpAttributes(Key)
                     Dim stcaptionIndex As Integer = itemsCaptions.GetRowIndex(CLng(stCaptionID), "Item_ID")
-                    Table.SetValue(CInt(stKey.Substring(0, indexOfkey)), stKey.Substring(indexOfkey + 4), itemsCaptions.GetValue(stcaptionIndex, "Caption"))
+                    If stcaptionIndex >= 0 AndAlso stcaptionIndex < itemsCaptions.RowCount Then
+                        Table.SetValue(CInt(stKey.Substring(0, indexOfkey)), stKey.Substring(indexOfkey + 4), itemsCaptions.GetValue(stcaptionIndex, "Caption"))
+                    End If
                 Next
             End If
         End Sub
