@@ -542,7 +542,8 @@ Partial Public Class BusinessSuiteBase
                     ' Exit Sub leaves the whole handler. While the city lookup is writing the
                     ' postal code, the City and User_Code checks below are skipped as well.
                     If m_RelatedPropertyChange Then Exit Sub
-                    Dim oCountryProperty As BusinessProperty = FindProperty("_Country_Dimension_ID")
+                    Dim oCountryProperty As BusinessProperty = FindProperty(sender.Name.Substring(0, sender.Name.LastIndexOf("_")) & "_Country_Dimension_ID")
+                    If oCountryProperty Is Nothing Then oCountryProperty = FindProperty("_Country_Dimension_ID")
                     Dim sSQL As String
                     ' With no country chosen, the query spans all countries and also returns
                     ' Lookup_Filter_Dimension_ID, so the country can be filled from the first
@@ -572,7 +573,7 @@ Partial Public Class BusinessSuiteBase
                     ' A dropdown is offered only when more than one distinct city remains.
                     ' Duplicates are dropped when Add throws, so two rows with the same city
                     ' give no list.
-                    If oAddressesTable.RowCount > 1 Then
+                    If oCityProperty IsNot Nothing AndAlso oAddressesTable.RowCount > 1 Then
                         Dim oItems As New ListItems(False)
                         For i As Integer = 0 To oAddressesTable.RowCount - 1
                             Try
@@ -586,7 +587,7 @@ Partial Public Class BusinessSuiteBase
                         Else
                             oCityProperty.ListItems = Nothing
                         End If
-                    Else
+                    ElseIf oCityProperty IsNot Nothing Then
                         oCityProperty.ListItems = Nothing
                     End If
                     If oAddressesTable.RowCount > 0 Then
@@ -600,7 +601,7 @@ Partial Public Class BusinessSuiteBase
                             ' The comparison ignores case. A city already entered is kept if
                             ' it matches any row; otherwise the first row in Lookup_Order,
                             ' Lookup_Value order is taken.
-                            If String.Compare(CStr(oCityProperty.Value), CStr(oAddressesTable.GetValue(i, 0)), True) = 0 Then
+                            If oCityProperty Is Nothing OrElse String.Compare(CStr(oCityProperty.Value), CStr(oAddressesTable.GetValue(i, 0)), True) = 0 Then
                                 bFound = True
                                 Exit For
                             End If
