@@ -51,7 +51,7 @@ Partial Public Class BusinessSuiteBase
             End If
 
             If BSI.BusinessObject.IsInGroup(GroupGUID_WH) OrElse BSI.BusinessObject.IsInGroup(GroupGUID_WarehouseUnits) OrElse BSI.BusinessObject.IsInGroup(GroupGUID_Vehicles_Root) Then
-                Modules = Modules & "Warehouse"
+                Modules = If(Modules = "", "Warehouse", Modules & ";Warehouse")
             ElseIf BSI.BusinessObject.IsInGroup(GroupGUID_Services_Root) Then
                 Modules = "Services"
             ElseIf BSI.BusinessObject.IsInGroup(GroupGUID_Activities_Root) Then
