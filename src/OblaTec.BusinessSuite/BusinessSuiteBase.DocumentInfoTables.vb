@@ -243,7 +243,7 @@ Partial Public Class BusinessSuiteBase
                 ' Each column ending in _ID gets a Short, Medium and Long text column. An
                 ' existing one is refreshed.
                 For Each Format As String In {"Short", "Medium", "Long"}
-                    Dim RelatedTextColumn As String = "_" & Format
+                    Dim RelatedTextColumn As String = ColName & "_" & Format
                     If Table.Columns.Exists(RelatedTextColumn) = True Then
                         Table.Columns.RefreshRelated(RelatedTextColumn, ColName, Table.Columns.Column(RelatedTextColumn).Index, Format, ColName, di.BItem.Portal, "", DataTypeEnum.tString)
                     Else
