@@ -331,7 +331,7 @@ Namespace Cases
         AddEmailHistoryRow(emails, history, i)
       Next
       ' Puts the mutation rows and the e-mail rows into one chronological timeline.
-      history.Sort(Function(x, y) x.EntryData.CompareTo(y.EntryData))
+      history = history.OrderBy(Function(x) x.EntryData).ToList()
 
       ' The elapsed time is the gap since the previous entry, and the first entry is zero.
       ' Example: 09:00 then 11:30 on the next day gives 1.02:30. Entries with a zero gap show a
