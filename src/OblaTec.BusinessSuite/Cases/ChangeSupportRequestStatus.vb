@@ -85,6 +85,7 @@ Namespace Cases
                 ' The row is found by the selected item's ID in NextState_ID. That index then
                 ' picks the GUID from m_Transitions.
                 Dim index As Integer = tgNextStates.InnerTable.GetRowIndex(tgNextStates.SelectedItemID, "NextState_ID")
+                If m_Transitions Is Nothing OrElse index < 0 OrElse index >= m_Transitions.Count Then Return
                 m_SelectedTransitionGuid = m_Transitions(index)
 
                 DialogResult = BusinessItem.BW2DialogResult.OK
