@@ -158,7 +158,7 @@ Namespace Cases.Services
         ''' Every image found in the current HTML counts as already stored.
         ''' </summary>
         Private Function InitPictures() As Dictionary(Of String, Byte())
-            Dim pictures As Dictionary(Of String, Byte()) = Me.GetPictures(Me.Value)
+            Dim pictures As Dictionary(Of String, Byte()) = Me.GetPictures(Convert.ToString(Me.Value))
             
             For Each picture As String In pictures.Keys
                 m_ExistedPictures.Add(picture)
