@@ -69,9 +69,11 @@ Namespace Cases.Tasks
           Dim ProductVariantID As Int64 = CasesTable.GetValue(0, "Case_ProductVariant_ID")
           Me.Properties("ParentCase_Product_ID").ManagedValue = ProductID
           ' The variant is shown only when it differs from the product. For example, product 42
-          ' with variant 42 leaves ParentCase_ProductVariant_ID unset.
+          ' with variant 42 clears ParentCase_ProductVariant_ID.
           If ProductID <> ProductVariantID Then
             Me.Properties("ParentCase_ProductVariant_ID").ManagedValue = ProductVariantID
+          Else
+            Me.Properties("ParentCase_ProductVariant_ID").ManagedValue = Nothing
           End If
           Me.Properties("ParentCase_AssignedTo_Personnel_ID").ManagedValue = CasesTable.GetValue(0, "Case_AssignedTo_Personnel_ID")
           Me.Properties("ParentCase_Status_Dimension_ID").ManagedValue = CasesTable.GetValue(0, "Case_Status_Dimension_ID")
