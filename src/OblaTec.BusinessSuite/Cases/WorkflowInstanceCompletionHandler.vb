@@ -110,7 +110,11 @@ Namespace Cases
         ''' </summary>
         Public Sub InstanceCompleted(ByVal sender As Object, ByVal args As OblaTec.BW2Browser.Forms.OperationIsCompletedEventArgs) Implements IWorkflowInstanceCompletionHandler.InstanceCompleted
             exception = args.Exception
-            cancellationTokenSource.Cancel
+            Try
+                cancellationTokenSource.Cancel
+            Catch ex As ObjectDisposedException
+                ' A completion after a timed-out wait and Dispose has nobody left to release.
+            End Try
         End Sub
         
         Public Sub WaitForWorkflowCompletion(ByVal workflowExecuting As Boolean) Implements IWorkflowInstanceCompletionHandler.WaitForWorkflowCompletion
@@ -135,9 +139,10 @@ Namespace Cases
         End Sub
         
         ''' <summary>
-        ''' Nothing to release.
+        ''' Releases the cancellation source and its wait handle.
         ''' </summary>
         Public Sub Dispose() Implements IWorkflowInstanceCompletionHandler.Dispose
+            cancellationTokenSource.Dispose
         End Sub
     End Class
 End Namespace
