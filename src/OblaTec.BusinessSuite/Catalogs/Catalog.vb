@@ -419,14 +419,15 @@ Namespace Catalogs
 
                     If newClass <> oldClass Then
                         oldClass = newClass
+                        oldGroup = 0
 
                         ' A class or group ID of 0 creates no grouping element. Products in such a
                         ' block get parent 0.
                         If oldClass <> 0 Then
                             newElement = CreateItem("b1bc2324-b6fc-4441-a733-a675857d2b3f", True)
                             ' hashID holds class IDs and group IDs together. A group ID that
-                            ' appears in a second block, for example under another class, makes
-                            ' Add throw.
+                            ' appears in a second block, for example under another class, then
+                            ' maps to the group element of its latest block.
                             hashID.Add(newClass, newElement.GUID)
 
                             newElement.Properties("CatalogStructure_NodeOrder").Value = loopIndex
@@ -457,7 +458,7 @@ Namespace Catalogs
                         '   The procedure in 3. and 4. must change the Product position value!! 
                         If oldGroup <> 0 Then
                             newElement = CreateItem("b1bc2324-b6fc-4441-a733-a675857d2b3f", True)
-                            hashID.Add(newGroup, newElement.GUID)
+                            hashID(newGroup) = newElement.GUID
 
                             newElement.Properties("CatalogStructure_NodeOrder").Value = loopIndex
                             newElement.Properties("CatalogStructure_ItemType_Dimension_ID").Value = Portal.GetItemIDbyGUID(CatalogElement.GetElementTypeGUID(CatalogElement.Type.Grouping))
@@ -508,7 +509,7 @@ Namespace Catalogs
                     newElement.SaveAndCloseToDBScript(DBScript, False)
                     Dim groupParentPath As String = ""
                     Dim groupPath As String = ""
-                    If hashID.ContainsKey(newGroup) Then groupParentPath = ResolveID.GetResolverString(DBScript, CStr(hashID(newGroup)))
+                    If hashID.ContainsKey(newClass) AndAlso hashID.ContainsKey(newGroup) Then groupParentPath = ResolveID.GetResolverString(DBScript, CStr(hashID(newClass)))
                     If hashID.ContainsKey(oldGroup) Then groupPath = ResolveID.GetResolverString(DBScript, CStr(hashID(oldGroup)))
                     Dim path As String = groupParentPath
                     If path <> "" AndAlso groupPath <> "" Then
