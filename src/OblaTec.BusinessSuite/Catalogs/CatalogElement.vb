@@ -360,7 +360,7 @@ Public Class CatalogElement
             ' Every child gets the parent's order plus one, so all children of one family share
             ' the same value. For example, 5 gives 6 for each child.
             BItem.Properties("CatalogStructure_NodeOrder").Value = CType(Properties("CatalogStructure_NodeOrder").Value, Decimal) + Decimal.One
-            BItem.Properties("CatalogStructure_ItemType_Dimension_ID").Value = CatalogElement.GetElementTypeGUID(Type.Product)
+            BItem.Properties("CatalogStructure_ItemType_Dimension_ID").Value = Portal.GetItemIDbyGUID(CatalogElement.GetElementTypeGUID(Type.Product))
             BItem.Properties("CatalogStructure_Item_ID").Value = ProductID
             BItem.Properties("CatalogStructure_ExportTemplate_Dimension_ID").Value = 0
             BItem.Properties("CatalogStructure_Page").Value = ""
@@ -373,7 +373,7 @@ Public Class CatalogElement
                 BItem.Properties("CatalogStructure_Parent_CatalogStructure_ID").Value = New ResolveID(UniqueId)
             Else
                 BItem.Properties("CatalogStructure_Parent_CatalogStructure_ID").Value = ID
-                If ParentPath <> "" Then ParentPath &= ";" & ID
+                If ParentPath <> "" Then ParentPath &= ";" & ID Else ParentPath = CStr(ID)
                 BItem.Properties("CatalogStructure_ParentPath").Value = ParentPath
             End If
             ' Children go into the caller's script, so they are committed together with the
