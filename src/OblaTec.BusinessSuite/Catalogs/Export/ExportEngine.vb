@@ -197,9 +197,6 @@ Namespace Catalogs.Export
                 Dim Total As Integer = CInt(Progress.CustomItem("Total"))
                 Dim CurrentPos As Integer = CInt(Progress.CustomItem("CurrentPos")) + 1
 
-                ' Keeps the percent from before this step so UpdateEstimatedTime can measure the
-                ' gain since its last sample.
-                Progress.CustomItem("LastValue") = Progress.ProgressPercent
                 Progress.CustomItem("CurrentPos") = CurrentPos
                 If Total = 0 Then
                     Progress.ProgressPercent = 0
@@ -249,6 +246,7 @@ Namespace Catalogs.Export
                 Dim LastValue As Double = CDbl(Progress.CustomItem("LastValue"))
 
                 Progress.CustomItem("LastTime") = Now
+                Progress.CustomItem("LastValue") = CurrentProgress
 
                 If Not LastTime = Nothing Then
                     If Not CurrentProgress = LastValue Then
@@ -363,6 +361,11 @@ Namespace Catalogs.Export
                         expEngine = CType(ee, ExportEngine)
                         ' The shared engine is pointed at the current item before it exports.
                         expEngine.m_BI = BusinessItem
+                        If TypeOf BusinessItem Is Catalog Then
+                            expEngine.m_CatalogID = BusinessItem.ID
+                        Else
+                            expEngine.m_CatalogID = CLng(BusinessItem.Properties("CatalogStructure_Catalog_ID").Value)
+                        End If
                     Else
                         If TypeOf BusinessItem Is Catalog Then
                             expEngine = New ExportEngine(DirectCast(BusinessItem, Catalog), Type)
