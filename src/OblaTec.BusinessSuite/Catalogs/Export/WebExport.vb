@@ -802,8 +802,8 @@ Namespace Catalogs.Export
 					' Load pictures from ProductVariants, multiple pictures per variant possible!
 					sSql = "SELECT Item_ID, Item_GUID, Document_Name, Document_Type FROM terpDocuments "
 					sSql += "INNER JOIN terpDocumentsLinks ON DocumentLink_Document_ID = Document_ID "
-					sSql += "INNER JOIN terpProductsVariants ON DocumentLink_Item_ID = ProductVariants_ID "
-					sSql += "INNER JOIN tbw2Items ON Item_ID = ProductVariants_ID"
+					sSql += "INNER JOIN terpProductsVariants ON DocumentLink_Item_ID = ProductVariant_ID "
+					sSql += "INNER JOIN tbw2Items ON Item_ID = ProductVariant_ID"
 
 				End If
 
@@ -995,7 +995,7 @@ Namespace Catalogs.Export
 						XML.WriteElementString("ShippingWidth", CStr(0))
 						XML.WriteElementString("ShippingHeight", CStr(0))
 
-						If bFromVariants Then
+						If bFromVariants OrElse SetProductVariantPictureFromProduct Then
 							WritePicture(XML, False, tbDocs, iProductID)
 						Else
 							WritePicture(XML, False, tbDocs, iItemID)
@@ -1037,7 +1037,7 @@ Namespace Catalogs.Export
 							' The written row is deleted so the next lookup finds another match. A
 							' deleted row is no longer found by later variants in this pass.
 							tbAttrValues.DeleteRow(iCurrentRow)
-							iCurrentRow = tbAttrValues.GetRowIndex(iItemID, "AttributeValue_Item_ID")
+							iCurrentRow = tbAttrValues.GetRowIndex(iProductID, "AttributeValue_Item_ID")
 						End While
 
 						XML.WriteEndElement()
@@ -1164,6 +1164,7 @@ Namespace Catalogs.Export
 							Else
 								b3.Save(SmallFile3, ImageFormat.Gif)
 							End If
+							b3.Dispose()
 						End If
 
 						If SaveAsMediumSize Then
@@ -1173,6 +1174,7 @@ Namespace Catalogs.Export
 							Else
 								b2.Save(BigFile, ImageFormat.Gif)
 							End If
+							b2.Dispose()
 						End If
 
 						' Dispose and delete the Bitmap from Memory
