@@ -90,6 +90,7 @@ Namespace Catalogs
                 End If
 
                 Dim FileName As String = FileDialog.SaveAsDialog("WebXMLExport", "", "", "XML Dateien (*.xml)|*.xml")
+                If String.IsNullOrEmpty(FileName) Then Return
                 Dim Script As DBScript = Portal.CreateDBScript()
                 ' State updates are only collected here and run after the file has been written
                 ' and closed, so an exception while writing leaves every basket in its old state.
@@ -120,7 +121,7 @@ Namespace Catalogs
                                     Dim CustomerID As Long = CLng(Accounts.GetValue(Accounts.GetRowIndex(AccountID, "Account_ID"), "Account_Number"))
                                     sw.WriteLine("<Order CustomerID=""" & CustomerID & """ AdressID=""" & AccountID & """>")
                                     For ii As Integer = 0 To BasketsEntries.RowCount - 1
-                                        sw.WriteLine(" <Article No=""" & CStr(BasketsEntries.GetValue(ii, "WebShopBasketEntry_External_ID")) & """ Count=""" & CStr(BasketsEntries.GetValue(ii, "WebShopBasketEntry_Count")) & """ Cost=""" & CStr(BasketsEntries.GetValue(ii, "WebShopBasketEntry_Cost")) & """ />")
+                                        sw.WriteLine(" <Article No=""" & System.Security.SecurityElement.Escape(CStr(BasketsEntries.GetValue(ii, "WebShopBasketEntry_External_ID"))) & """ Count=""" & CStr(BasketsEntries.GetValue(ii, "WebShopBasketEntry_Count")) & """ Cost=""" & CStr(BasketsEntries.GetValue(ii, "WebShopBasketEntry_Cost")) & """ />")
                                     Next
                                     sw.WriteLine("</Order>")
                                 End If
