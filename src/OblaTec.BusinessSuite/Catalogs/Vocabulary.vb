@@ -85,7 +85,8 @@ Namespace Catalogs
             Dim JoinSQL As String = " FROM terpCaptions AS VocCaps"
             JoinSQL += " INNER JOIN " & TableName & " AS ItemCaps ON ItemCaps." + ReferencefieldName + " = VocCaps.Caption_ID "
             JoinSQL += " WHERE VocCaps.Caption_ID = " & VocabularyID
-            DBS.AddSelect("VocUse", "SELECT ItemCaps." + tii.Prefix & "ID, ItemCaps." + tii.Prefix & "BOID " & JoinSQL)
+            JoinSQL += " AND ItemCaps." + tii.Prefix & "BOID = @1"
+            DBS.AddSelect("VocUse", "SELECT ItemCaps." + tii.Prefix & "ID, ItemCaps." + tii.Prefix & "BOID " & JoinSQL, DBS.Portal.GetItemIDbyGUID(BOGUID))
 
             ' Copies all five caption columns, so empty vocabulary texts also overwrite the
             ' referencing record's texts.
@@ -94,7 +95,7 @@ Namespace Catalogs
             SQL += " ItemCaps." + tii.Prefix & "Caption03 = VocCaps.Caption_Caption03,"
             SQL += " ItemCaps." + tii.Prefix & "Caption04 = VocCaps.Caption_Caption04,"
             SQL += " ItemCaps." + tii.Prefix & "Caption05 = VocCaps.Caption_Caption05"
-            DBS.AddSQL(SQL & JoinSQL)
+            DBS.AddSQL(SQL & JoinSQL, DBS.Portal.GetItemIDbyGUID(BOGUID))
 
             ' The placeholder expands to one write mutation per row of the VocUse result, recorded
             ' under the referencing object.
@@ -111,14 +112,15 @@ Namespace Catalogs
             Dim JoinSQL As String = " FROM terpDescriptions AS VocDesc"
             JoinSQL += " INNER JOIN " & TableName & " AS ItemDesc ON ItemDesc." + ReferencefieldName + " = VocDesc.Description_ID"
             JoinSQL += " WHERE VocDesc.Description_ID = " & VocabularyID
-            DBS.AddSelect("VocUse", "SELECT ItemDesc." + tii.Prefix & "ID, ItemDesc." + tii.Prefix & "BOID " & JoinSQL)
+            JoinSQL += " AND ItemDesc." + tii.Prefix & "BOID = @1"
+            DBS.AddSelect("VocUse", "SELECT ItemDesc." + tii.Prefix & "ID, ItemDesc." + tii.Prefix & "BOID " & JoinSQL, DBS.Portal.GetItemIDbyGUID(BOGUID))
 
             Dim SQL As String = "UPDATE ItemDesc SET ItemDesc." + tii.Prefix & "Description01 = VocDesc.Description_Description01,"
             SQL += " ItemDesc." + tii.Prefix & "Description02 = VocDesc.Description_Description02,"
             SQL += " ItemDesc." + tii.Prefix & "Description03 = VocDesc.Description_Description03,"
             SQL += " ItemDesc." + tii.Prefix & "Description04 = VocDesc.Description_Description04,"
             SQL += " ItemDesc." + tii.Prefix & "Description05 = VocDesc.Description_Description05"
-            DBS.AddSQL(SQL & JoinSQL)
+            DBS.AddSQL(SQL & JoinSQL, DBS.Portal.GetItemIDbyGUID(BOGUID))
 
             DBS.AddWriteMutationsForEach("[{ForEach.ResultSet.VocUse." + tii.Prefix & "ID}]", DBS.Portal.GetItemIDbyGUID(BOGUID))
 
