@@ -108,9 +108,11 @@ Namespace Catalogs
 
                 Dim CaptionKey As String = ""
                 For iLoop02 As Integer = 1 To 5
-                    ' Each text is followed by one space, so the key ends with a space.
+                    ' Each text is followed by one space; the last space is removed below so the
+                    ' key matches the stored keys.
                     CaptionKey += CStr(tblItems.GetValue(iLoop01, tii.Prefix & BaseFieldName & Format$(iLoop02, "00"))) & " "
                 Next
+                CaptionKey = Left(CaptionKey, Len(CaptionKey) - 1)
                 If Trim(CaptionKey) <> "" Then
                     Dim CaptionID As String = ""
                     ' Callers pass no table for description tables, so every non-blank description
@@ -293,7 +295,7 @@ Namespace Catalogs
 
         ''' <summary>
         ''' Unlike conversion, there is no activation check and the property only has to exist; its
-        ''' BrowseGUID is not tested. MaxPercent is passed to every table unchanged.
+        ''' BrowseGUID is not tested. MaxPercent is split evenly across the tables processed.
         ''' </summary>
         Friend Shared Sub UnlinkVocabularyReference(ByVal Portal As Portal, ByVal BOGUID As String, Optional ByVal DBS As DBScript = Nothing, Optional ByVal MaxPercent As Double = 1)
             Dim dbsCreated As Boolean = False
@@ -305,6 +307,10 @@ Namespace Catalogs
             End If
 
             Dim BOI As Infos.BusinessObjectInfo = DBS.Portal.ConfigurationInfo.BusinessObjectInfos(BOGUID)
+
+            Dim DoCount As Integer = Math.Abs(CInt(BOI.PropertyInfos.KeyExists("Caption_Referenced_Caption_ID"))) + Math.Abs(CInt(BOI.PropertyInfos.KeyExists("Caption2_Referenced_Caption_ID"))) _
+                                   + Math.Abs(CInt(BOI.PropertyInfos.KeyExists("Description_Referenced_Description_ID"))) + Math.Abs(CInt(BOI.PropertyInfos.KeyExists("Description2_Referenced_Description_ID")))
+            If DoCount > 0 Then MaxPercent /= DoCount
 
             If BOI.PropertyInfos.KeyExists("Caption_Referenced_Caption_ID") = True Then
                 UnlinkVocabularyReferenceInner(DBS, BOI, "terpCaptions", MaxPercent)
@@ -343,8 +349,8 @@ Namespace Catalogs
                 Dim ListOfAvailableBOGUID As String() = Split(DBS.Portal.ConfigurationInfo.BusinessObjectGroupInfos("cfd60cbc-5ac3-47c3-a918-918dd6df6079").MembersGUID, ",")
                 For iLoop01 = 0 To ListOfAvailableBOGUID.GetUpperBound(0)
                     Dim MaxPercent As Double = CType(((iLoop01 + 1) / (ListOfAvailableBOGUID.GetUpperBound(0) + 1)) * 100, Double)
-                    ' Passes the cumulative target, not the remainder as conversion does.
-                    UnlinkVocabularyReference(Portal, ListOfAvailableBOGUID(iLoop01), DBS, MaxPercent)
+                    ' Passes only the remainder up to the target, as conversion does.
+                    UnlinkVocabularyReference(Portal, ListOfAvailableBOGUID(iLoop01), DBS, MaxPercent - Portal.Application.StatusProgressPercent)
                     Portal.Application.StatusProgressPercent = MaxPercent
                 Next
 
