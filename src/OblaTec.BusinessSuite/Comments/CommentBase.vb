@@ -58,7 +58,6 @@ Public Class CommentBase
         Catch ex As Exception
             Me.Portal.Trace.Log(ex, Me)
         End Try
-        MyBase.OnLayout()
     End Sub
 
     Protected Overrides Sub OnPropertyValidate(ByVal sender As BW2Browser.BusinessObjects.BusinessProperty, ByRef NewValue As Object, ByRef cancel As Boolean)
