@@ -164,7 +164,7 @@ Namespace Companies
                 If companyCode.Length > maxBase Then
                     companyCode = companyCode.Substring(0, maxBase)
                 End If
-                companyCode &= "_" & Date.Now.ToString("yyyyMMddhhmmss")
+                companyCode &= "_" & Date.Now.ToString("yyyyMMddHHmmss")
                 newCompany.Properties("Company_Code").ManagedValue = companyCode
                 newCompany.Properties("Company_Sales_BankAccount_ID").ManagedValue = Nothing
                 newCompany.Properties("Company_Purchase_BankAccount_ID").ManagedValue = Nothing
