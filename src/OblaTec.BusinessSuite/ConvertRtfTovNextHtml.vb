@@ -158,6 +158,8 @@ Public Class ConvertRtfTovNextHtml
                 batchItemCount = itemIds.Count - batchIndex
             End If
             Dim currentItemId As Long = 0
+            Dim attachmentCounterBefore As Integer = m_AttachmentCounter
+            Dim convertedValueCounterBefore As Integer = m_ConvertedValueCounter
             Try
                 Using dbs As DBScript = OblaTec.BW2Browser.Portal.CurrentInstance.CreateDBScript()
                     ' Backups, updates and attachments of a batch run in one transaction on
@@ -203,6 +205,8 @@ Public Class ConvertRtfTovNextHtml
                 ' Counts only rows of batches whose Execute succeeded.
                 m_ConvertedRowCounter += batchItemCount
             Catch ex As Exception
+                m_AttachmentCounter = attachmentCounterBefore
+                m_ConvertedValueCounter = convertedValueCounterBefore
                 ' currentItemId is the last row read, not necessarily the one that failed, and
                 ' it is 0 if the failure came before any row.
                 Portal.Trace.Log(ex, $"Conversion step failed. Some of the properties of item [{currentItemId}] have not been converted. Trying the next step....", Me)
