@@ -10,9 +10,14 @@ Namespace CustomerProjects.FENRIRIA
 		Inherits ImportExport.FromExcel.ImportAccountAndContacts
 
 		''' <summary>
-		''' Phone;fax;email of the last saved row, compared in CreateContact.
+		''' Phone, fax and email of the last saved row, separated by vbNullChar, compared in CreateContact.
 		''' </summary>
 		Private m_PreviousInfo As String = ""
+
+		''' <summary>
+		''' Account key of the last saved row, compared in CreateContact.
+		''' </summary>
+		Private m_PreviousAccountKey As String = ""
 
 		''' <summary>
 		''' Keys of private accounts created in this run, so a key is never used for a second
@@ -141,8 +146,9 @@ Namespace CustomerProjects.FENRIRIA
 			MyBase.OnAfterSaveItem(DBS, BItem)
 			' Remembered so that later contact rows can drop values repeated from this row.
 			m_PreviousInfo = Trim(If(GetValue(m_ExcelDataRowIndex, "Account_Phone1"), ""))
-			m_PreviousInfo &= ";" & Trim(If(GetValue(m_ExcelDataRowIndex, "Account_Fax1"), ""))
-			m_PreviousInfo &= ";" & Trim(If(GetValue(m_ExcelDataRowIndex, "Account_Email1"), ""))
+			m_PreviousInfo &= vbNullChar & Trim(If(GetValue(m_ExcelDataRowIndex, "Account_Fax1"), ""))
+			m_PreviousInfo &= vbNullChar & Trim(If(GetValue(m_ExcelDataRowIndex, "Account_Email1"), ""))
+			m_PreviousAccountKey = m_AccountKey
 		End Sub
 
 		''' <summary>
@@ -188,8 +194,8 @@ Namespace CustomerProjects.FENRIRIA
 		End Sub
 
 		''' <summary>
-		''' Contact phone, fax and email come from the Account_ columns. Each is set only if it
-		''' differs from the previous saved row.
+		''' Contact phone, fax and email come from the Account_ columns. Each is set unless both the
+		''' account and the value match the previous saved row.
 		''' </summary>
 		Protected Overrides Sub CreateContact(ByVal DBS As DBScript, ByVal AccountID As Object)
 			Dim contactItem As BusinessItem = MyBase.BusinessItem.CreateItem(m_ContactGUID, True)
@@ -201,20 +207,21 @@ Namespace CustomerProjects.FENRIRIA
 			SetValues(contactItem, m_ContactProperties, "")
 
 			' If same account and value is the same as already saved, field is reset
+			Dim sameAccount As Boolean = (m_AccountKey = "" OrElse m_AccountKey = m_PreviousAccountKey)
 			Dim value As String = Trim(If(GetValue(m_ExcelDataRowIndex, "Account_Phone1"), ""))
-			If Split(m_PreviousInfo, ";")(0) <> value Then
+			If Not sameAccount OrElse Split(m_PreviousInfo, vbNullChar)(0) <> value Then
 
 				contactItem.Properties("AccountContact_Phone1").Value = value
 
 			End If
 			value = Trim(If(GetValue(m_ExcelDataRowIndex, "Account_Fax1"), ""))
-			If Split(m_PreviousInfo, ";")(1) <> value Then
+			If Not sameAccount OrElse Split(m_PreviousInfo, vbNullChar)(1) <> value Then
 
 				contactItem.Properties("AccountContact_Fax1").Value = value
 
 			End If
 			value = Trim(If(GetValue(m_ExcelDataRowIndex, "Account_Email1"), ""))
-			If Split(m_PreviousInfo, ";")(2) <> value Then
+			If Not sameAccount OrElse Split(m_PreviousInfo, vbNullChar)(2) <> value Then
 
 				contactItem.Properties("AccountContact_Email1").Value = value
 
