@@ -22,8 +22,8 @@ Public Class CustomizingTranslations
 
         Dim sqlQueryToFindTableIDs As String = "SELECT t.name AS TableName, col.name AS ColumnName "
         sqlQueryToFindTableIDs += "FROM dbo.sysobjects t INNER JOIN dbo.syscolumns col ON t.id = col.id "
-        ' Every column of user tables whose names match terp%2.
-        sqlQueryToFindTableIDs += "WHERE t.xtype = 'U' AND t.name LIKE 'terp%2'"
+        ' ID columns of user tables whose names match terp%2.
+        sqlQueryToFindTableIDs += "WHERE t.xtype = 'U' AND t.name LIKE 'terp%2' AND col.name LIKE '%[_]ID'"
 
         Dim existingTableWITHID As OblaTec.BW2Browser.Tools.Table = GetTable(sqlQueryToFindTableIDs)
         ' Without such columns, the stored translations are shown unchanged.
