@@ -81,7 +81,6 @@ Namespace Discussions
 			' text becomes the window caption.
 			Common.StringFunctions.AddPrefix(item.Properties("Discussion_Subject"), Properties("Discussion_Subject").Value, "RE")
 			item.Host.CaptionKey = item.Properties("Discussion_Subject").Value
-			item.Properties("Discussion_Subject").Value = ""
 		End Sub
 
 		<CallableAction(CallableActionMode.None)> Public Overridable Sub MarkComplete()
