@@ -160,6 +160,7 @@ Namespace Documents
             Dim archiveFileName As String = Portal.Cache.GetItemTextMedium(Properties("AccountingSourceDocument_Item_BOID").ValueAsInt64) & "_" &
                         Properties("AccountingSourceDocument_SourceItem_Date").ValueAsDateTime.ToString("yyyy_MM_dd") & "_" &
                         Properties("AccountingSourceDocument_SourceItem_Summary").ValueAsString
+            archiveFileName = String.Join("_", archiveFileName.Split(IO.Path.GetInvalidFileNameChars()))
 
             If i > 0 Then archiveFileName &= "_" & i.ToString
 
