@@ -71,7 +71,7 @@ Namespace Documents
         End Sub
 
         Public Sub CaptureSignature(ByVal inkPanelWidth As Integer, ByVal inkPanelHeight As Integer)
-            Dim form As New CaptureSignatureForm(inkPanelWidth, inkPanelHeight)
+            Using form As New CaptureSignatureForm(inkPanelWidth, inkPanelHeight)
             If form.ShowDialog() = DialogResult.OK Then
                 Dim signature = form.GetSignatureBitmap()
                 If signature IsNot Nothing Then
@@ -108,6 +108,7 @@ Namespace Documents
                     End Try
                 End If
             End If
+            End Using
         End Sub
 
     End Class
