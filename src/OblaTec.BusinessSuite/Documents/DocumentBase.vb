@@ -711,7 +711,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 					' row yet are added without write or delete rights.
 					If (sender IsNot Nothing AndAlso CLng(sender.Value) = Nortavex.Business.Constants.DocumentManagement.Dimensions.DocumentSecurityCustom.Id) Then
 						Dim changes As Integer = 0
-						Dim dbs As OblaTec.BW2Browser.Database.DBScript = Portal.CreateDBScript()
+						Using dbs As OblaTec.BW2Browser.Database.DBScript = Portal.CreateDBScript()
 						dbs.AddBeginTransaction()
 						dbs.AddCommitAllTransactionsOnExecute()
 						Dim t As Table() = Portal.GetTablesNoCacheUpdate(ReplaceSQL("SELECT DISTINCT Project_ID, Project_BOID FROM terpDocumentsLinks INNER JOIN terpProjects ON Project_ID=DocumentLink_Item_ID WHERE DocumentLink_Document_ID=" & ID & " AND Project_BOID IN ([{GetBusinessObjectMemberIDs(37fb636f-8d25-44f6-ac07-ca80c335963e)}]) " &
@@ -746,7 +746,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 						' The script runs only when at least one row was added. All errors in this
 						' block are swallowed so a UI sync never fails.
 						If changes > 0 Then dbs.Execute()
-						dbs.Dispose()
+						End Using
 					End If
 				Catch
 				End Try
@@ -1169,7 +1169,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		MyBase.OnActionInvoke(ActionMenuItem)
 
 		If (ActionMenuItem.Key = "RestoreFromRecycleBin") Then
-			Dim dbs As OblaTec.BW2Browser.Database.DBScript = Me.Portal.CreateDBScript()
+			Using dbs As OblaTec.BW2Browser.Database.DBScript = Me.Portal.CreateDBScript()
 			dbs.AddBeginTransaction()
 			dbs.AddCommitAllTransactionsOnExecute()
 
@@ -1178,6 +1178,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			DocumentWorkflowStatus.ExecuteAction("R", Me, dbs, Nothing)
 
 			dbs.Execute()
+			End Using
 		End If
 	End Sub
 
@@ -1429,10 +1430,10 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 	Public Overridable Sub SetBytes(b() As Byte) Implements OblaTec.BW2Browser.BusinessObjects.AttachmentItem.SetBytes
 		FileTools.AssertPathExists(Me.GetLocalCheckoutFileName(), True)
 
-		Dim fs As New FileStream(Me.GetLocalCheckoutFileName(), FileMode.Create)
+		Using fs As New FileStream(Me.GetLocalCheckoutFileName(), FileMode.Create)
 
 		fs.Write(b, 0, b.Length)
-		fs.Close()
+		End Using
 
 		Me.SetDocument(Me.GetLocalCheckoutFileName())
 	End Sub
@@ -1604,8 +1605,10 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 				Try
 					p.StartInfo.Verb = String.Empty
 					p.Start()
-				Catch ex2 As System.ComponentModel.Win32Exception When ex.NativeErrorCode = DocumentBase.ERROR_NO_ASSOCIATION
-					Shell("Explorer.exe /e,/root,""" & p.StartInfo.WorkingDirectory & """,/select,""" & p.StartInfo.FileName & """", AppWinStyle.NormalFocus, False, -1)
+				Catch ex2 As System.ComponentModel.Win32Exception When ex2.NativeErrorCode = DocumentBase.ERROR_NO_ASSOCIATION
+					Shell("Explorer.exe /e,/root,""" & fileInfo.DirectoryName & """,/select,""" & fileInfo.FullName & """", AppWinStyle.NormalFocus, False, -1)
+				Catch ex2 As Exception
+					Me.MsgBox(ex2.Message & vbNewLine & ex2.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
 				End Try
 			Else
 				Me.MsgBox(ex.Message & vbNewLine & ex.StackTrace, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
@@ -1965,7 +1968,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 #Region "Versioning"
 	Private Sub MakeVersion()
 		If (Me.ID <> 0) Then
-			Dim dbs As OblaTec.BW2Browser.Database.DBScript = Portal.CreateDBScript()
+			Using dbs As OblaTec.BW2Browser.Database.DBScript = Portal.CreateDBScript()
 			Dim version As String
 
 
@@ -1992,6 +1995,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			' The file version is created in the same transaction as the version row.
 			Portal.FileServer.CreateDBFileVersion(Me.GUID, DocumentVersionItem.GUID, dbs)
 			dbs.Execute()
+			End Using
 		End If
 	End Sub
 #End Region
@@ -2113,7 +2117,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 			Return (String.Compare(Fi.Extension, ".xls", True) = 0) OrElse
 				   (String.Compare(Fi.Extension, ".xlt", True) = 0) OrElse
 				   (String.Compare(Fi.Extension, ".xltx", True) = 0) OrElse
-				   (String.Compare(Fi.Extension, ".xltx", True) = 0)
+				   (String.Compare(Fi.Extension, ".xlsx", True) = 0)
 		End If
 	End Function
 
@@ -2230,9 +2234,9 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 		End If
 		If (cmd = "GetFile") Then
 			Try
-				' An existing file at localpath is kept as it is and no download takes place. When
-				' it is missing, a copy-folder file whose hash matches DocumentHash is used in
-				' place of a server download.
+				' An existing file at localpath is kept only when its hash matches DocumentHash;
+				' otherwise it is downloaded again. When it is missing, a copy-folder file whose
+				' hash matches DocumentHash is used in place of a server download.
 				If (Not File.Exists(localpath)) Then
 					'document is not in checkout ,
 					'need to check if it is in copy directory (is there no lock user, maybe it has been undo checked out!)
@@ -2246,7 +2250,7 @@ WHERE ItemSecuritySetting_Related_Item_ID={ID}"))
 
 						Exit Sub
 					End If
-				Else
+				ElseIf (Me.DocumentHash = DocumentAttachmentManager.GetDocumentHash(localpath)) Then
 					Exit Sub
 				End If
 			Catch
