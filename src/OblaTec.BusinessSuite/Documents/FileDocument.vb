@@ -212,7 +212,7 @@ Namespace Documents
 		Public Overridable Sub ReplaceDocument(ByVal FileName As String)
 			Try
 				Application.Hourglass()
-				Dim dbs As DBScript = Portal.CreateDBScript()
+				Using dbs As DBScript = Portal.CreateDBScript()
 				dbs.AddBeginTransaction()
 				dbs.AddCommitAllTransactionsOnExecute()
 				' The version is queued before the file is overwritten, so it captures the old
@@ -246,6 +246,7 @@ Namespace Documents
 				' Nothing is committed before this point. If the copy throws, the version row and
 				' the sync data are never written.
 				dbs.Execute()
+				End Using
 			Finally
 				Application.EndHourglass()
 			End Try
