@@ -211,6 +211,7 @@ Namespace Documents
                     Loop
                 End If
 
+                fileName = IO.Path.Combine(IO.Path.GetTempPath(), "Scan_" & DateTime.Now.ToString("yyyyMMdd_HHmmss_fff", Globalization.CultureInfo.InvariantCulture) & "." & fileType)
                 fileName = ScanDocument(Me, fileName, fileType)
 
                 ' Only the document name and type come from this. Milliseconds keep two scans in
@@ -412,10 +413,9 @@ Namespace Documents
             Application.Hourglass()
 
             Try
-                ' With a fixed seed the generated numbers, and so this file name, are the same on
-                ' every save.
-                Dim random As New Random(999999999)
-                Dim currentmultiPageTiffPath As String = IO.Path.Combine(Portal.TempPath, random.Next().ToString() + ".tif")
+                ' The merged file gets a unique name, so saves never share a temporary path.
+                Dim random As New Random()
+                Dim currentmultiPageTiffPath As String = IO.Path.Combine(Portal.TempPath, System.Guid.NewGuid().ToString() + ".tif")
                 Dim fileList As List(Of String) = _previewWindowsControl.GetImageFilePathList(random)
                 ImageConversions.SaveAsMultipageTiff(fileList, currentmultiPageTiffPath)
                 For Each tempPath As String In fileList
