@@ -221,6 +221,7 @@ Public Class DocumentType
     Dim newdocuttype As BusinessItem = Nothing
     Dim document As BusinessItem = Nothing
     Dim newdocument As BusinessItem = Nothing
+    Dim documentClosed As Boolean = False
     Try
       Dim dbs = Portal.CreateDBScript
       dbs.AddBeginTransaction()
@@ -240,6 +241,7 @@ Public Class DocumentType
       newdocument.Properties("Document_AttachmentOf_Item_ID").Value = Nothing
       newdocument.SaveAndCloseToDBScript(dbs)
       document.Close()
+      documentClosed = True
       ' The new document has no ID until the script runs, so the copied type points at it through
       ' a ResolveID of its UniqueId.
       newdocuttype.Properties("DocumentType_Template_Document_ID").Value = New OblaTec.BW2Browser.BusinessObjects.ResolveID(newdocument.UniqueId)
@@ -260,6 +262,9 @@ Public Class DocumentType
         newdocuttype = Nothing
       End If
       If Not document Is Nothing Then
+        If Not documentClosed Then
+          document.Close()
+        End If
         document = Nothing
       End If
       If Not newdocument Is Nothing Then
