@@ -279,6 +279,7 @@ Public Class AccountingEntry
 
 			Dim FinancialAccountID As Int64 = CType(Me.Properties("FinancialDocumentItem_FinancialAccount_ID").Value, Int64)
 			If Not FinancialAccountID = 0 Then
+				Try
 
 				'Calculate old balance (to be deducted by FinancialDocumentItem_AmountDisplayFAC)
 				Me.m_OldBalance =
@@ -291,6 +292,9 @@ Public Class AccountingEntry
 						Date.MinValue,
 						"FAC"
 					)
+				Catch ex As Exception
+					Me.m_OldBalance = 0D
+				End Try
 			End If
 
 			' Must be set before UpdateBalance, which does nothing while the flag is false.
@@ -576,7 +580,7 @@ Public Class AccountingEntry
 
 					If sender.IsEmpty Then
 						'Setze fin. Vorzeichen
-						Me.Properties("FinancialDocumentItem_Sign").ManagedValue = 1D
+						Me.Properties("FinancialDocumentItem_FinancialAccountSign").ManagedValue = 1D
 
 						Me.m_OldBalance = 0D
 
