@@ -95,7 +95,6 @@ Namespace Financials
 			ElseIf CInt(Portal.GetSQLValue("SELECT COUNT(*) FROM terpCompaniesFinancialAccounts WHERE CompanyFinancialAccount_IsDefault = 1 AND CompanyFinancialAccount_Document_BusinessObject_ID = " & Properties("CompanyFinancialAccount_Document_BusinessObject_ID").Value.ToString() & " AND CompanyFinancialAccount_Company_ID = " & Properties("CompanyFinancialAccount_Company_ID").Value.ToString)) = 0 Then
 				Throw New OblaTec.BW2Browser.BusinessObjects.BW2CancelledException("AtLeastOneFinancialAccountShouldBeDefault", Nothing)
 			End If
-			MyBase.OnSaveInternal(dbs, propertyResolver)
 		End Sub
 
 		Public Shared Sub OnDeleteItem(ByVal ItemID As Long, ByVal BOI As OblaTec.BW2Browser.Infos.BusinessObjectInfo, ByVal DeleteInfo As OblaTec.BW2Browser.DeleteInfo)
