@@ -85,7 +85,9 @@ Namespace Financials.Creditors
             bicProperty.Value = Nortavex.Business.FinancialMessages.CheckDigitFunctions.FormatBIC(CStr(bicProperty.Value))
 
             Dim accountNumber = Me.Properties("AccountPaymentDetail_AccountNumber")
-            accountNumber.Value = CStr(accountNumber.Value).Replace(" ", "").ToUpper(Globalization.CultureInfo.InvariantCulture)
+            If Not accountNumber.IsEmpty Then
+                accountNumber.Value = CStr(accountNumber.Value).Replace(" ", "").ToUpper(Globalization.CultureInfo.InvariantCulture)
+            End If
         End Sub
 
     End Class
