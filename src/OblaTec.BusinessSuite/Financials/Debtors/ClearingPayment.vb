@@ -184,6 +184,8 @@ Namespace Financials.Debtors
 				Dim TG2 As TreeGrid = CType(Host.Control("TG2"), TreeGrid)
 				AddSQLRestriction(TG1, "Runtime_Account_ID", "SalesDocument_Account_ID")
 				AddSQLRestriction(TG2, "Runtime_Account_ID", "SalesDocument_Account_ID")
+				AddSQLRestriction(TG1, "Runtime_Currency_ID", "SalesDocument_Currency_ID")
+				AddSQLRestriction(TG2, "Runtime_Currency_ID", "SalesDocument_Currency_ID")
 				TG1.RefreshData()
 				TG2.RefreshData()
 			End If
