@@ -210,7 +210,7 @@ Namespace Financials.Debtors
                             biNewItem.Properties("Runtime_Account_ID").Value = AccountID
                             biNewItem.Properties("Runtime_Currency_ID").Value = CurrencyID
                             biNewItem.Properties("Runtime_CompanySite_ID").Value = CompanySiteID
-                            biNewItem.Properties("Runtime_DebtorRelationGuid").Value = m_TGSalesDocuments.InnerTable.GetValue("SalesDocument_DebtorRelationGuid")
+                            biNewItem.Properties("Runtime_DebtorRelationGuid").Value = m_TGSalesDocuments.InnerTable.GetValue(RowIndex, "SalesDocument_DebtorRelationGuid")
                             biNewItem.Show()
                         End If
                 End Select
