@@ -152,9 +152,9 @@ WHERE Account_ID = {dunningParameters.AccountId}")
 										  End If
 
 										  End Function).Sum
-			' Compares against the smallest threshold among the settings of all opened documents,
-			' in the notice currency.
-			Dim minimumThreshold = biDocumentsToDun.Select(Function(d) GetSettingByDocumentToDun(accountSettings, settingsCollection, d).GetThreshold(dunningParameters.CurrencyId)).Min
+			' Compares against the sum of the thresholds of all opened documents, in the notice
+			' currency.
+			Dim minimumThreshold = biDocumentsToDun.Select(Function(d) GetSettingByDocumentToDun(accountSettings, settingsCollection, d).GetThreshold(dunningParameters.CurrencyId)).Sum
 			' Strictly greater: a total equal to the threshold creates no notice.
 			Return totalAmountOfDocumentsToDun > minimumThreshold
 		End Function
