@@ -211,7 +211,7 @@ Namespace Financials.Documents
                     For iRow As Integer = 0 To myTable.RowCount - 1
                         ProgressBarVisible = True
                         ProgressBarText = CStr(progress) & "/" & myTable.RowCount
-                        ProgressBarPercent = 100 * progress / myTable.RowCount - 20
+                        ProgressBarPercent = 100 * progress / myTable.RowCount
                         progress += 1
 
                         Dim BalanceFAC As Decimal = CDec(myTable.GetValue(iRow, "BalanceFAC"))
