@@ -151,7 +151,8 @@ Namespace Financials.Documents
 
                                 Dim companyBoi As BusinessObjectInfo = Me.BusinessObject
                                 Dim itemPortal As Portal = Me.Portal
-                                If Me.Close() Then
+                                Dim isEditCopy As Boolean = CLng(Me.Properties("FinancialDocument_Source_FinancialDocument_ID").Value) <> 0
+                                If Me.Close() AndAlso isEditCopy Then
                                     itemPortal.DeleteItem(itemId, companyBoi, Nothing, Nothing)
                                 End If
                                 DontSave = True
@@ -866,10 +867,11 @@ WHERE FinancialDocument_ID = {itemId}
             If e.Name = "CheckHotKey" Then
                 If e.StringArgument("Shortcut") = "Control+N" Then
                     If Not Me.ReadOnly AndAlso CanSave() Then
+                        Dim newItem As BusinessItem = Nothing
                         Try
                             ' The new item is created before the release and is shown only when
                             ' the release succeeded. Otherwise it is closed.
-                            Dim newItem As BusinessItem = CreateItem(BusinessObject.GUID, False)
+                            newItem = CreateItem(BusinessObject.GUID, False)
                             newItem.Properties("FinancialDocument_CompanySite_ID").ManagedValue = Me.Properties("FinancialDocument_CompanySite_ID").Value
                             newItem.Properties("FinancialDocument_Date").Value = DocumentDate
                             SaveReleased()
@@ -879,7 +881,8 @@ WHERE FinancialDocument_ID = {itemId}
                                 newItem.Close()
                             End If
                         Catch ex As Exception
-                            'ignore errors silently
+                            If newItem IsNot Nothing AndAlso Not m_CouldSave AndAlso Not newItem.IsClosed Then newItem.Close()
+                            Me.MsgBox(ex.Message, "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly, Nothing, "")
                         End Try
                     End If
                 End If
