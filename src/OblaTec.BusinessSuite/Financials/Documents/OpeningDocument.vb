@@ -460,7 +460,7 @@ AND FinancialDocument_BOID <> {3}",
                                     ' EntryNumber counts every account that has a balance,
                                     ' including zero balances that create no item. For example,
                                     ' with 10 balances the 5th step shows 100 * 4 / 10 - 20 = 20.
-                                    ProgressBarPercent = 100 * EntryNumber / BalancesByAccountID.Count - 20
+                                    ProgressBarPercent = Math.Max(0, 100 * EntryNumber / BalancesByAccountID.Count - 20)
                                     EntryNumber += 1
                                     Dim balance = CDec(BalancesByAccountID(accountId))
                                     If balance <> 0D Then
@@ -507,7 +507,9 @@ AND FinancialDocument_BOID <> {3}",
                     ProgressBarText = GetCaptionByKey("DBScriptUpdateDatabase")
                     DBS.Execute()
                 End Using
-            Catch
+            Catch ex As Exception
+                Me.Portal.Trace.Log("Failed to update accounting entries: " & ex.Message, Me)
+                MsgBox("Failed to update accounting entries: " & ex.Message, "Prime", MessageBoxStyle.Critical, MessageBoxButtonStyle.OKOnly, Nothing, "")
             Finally
                 ProgressBarVisible = False
                 Me.Application.EndHourglass()
