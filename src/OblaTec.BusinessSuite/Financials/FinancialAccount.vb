@@ -261,7 +261,7 @@ Public Class FinancialAccount
                         End Try
                     Next
                 Case "remove"
-                    Dim sourceItems(ActionMenuItem.ActionCallerInfo.RelatedItemIDRange.Length) As Nortavex.ObjectModel.ItemUniqueId
+                    Dim sourceItems(ActionMenuItem.ActionCallerInfo.RelatedItemIDRange.Length - 1) As Nortavex.ObjectModel.ItemUniqueId
                     For index = 0 To ActionMenuItem.ActionCallerInfo.RelatedItemIDRange.Length - 1
                         sourceItems(index) = New Nortavex.ObjectModel.ItemUniqueId(ActionMenuItem.ActionCallerInfo.RelatedItemIDRange(index), ActionMenuItem.ActionCallerInfo.RelatedItemBOIDRange(index))
                     Next
