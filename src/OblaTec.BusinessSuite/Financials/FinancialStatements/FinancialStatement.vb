@@ -55,7 +55,7 @@ Public Class FinancialStatement
         .IndentChars = "  ",
         .NewLineChars = vbCrLf,
         .NewLineHandling = Xml.NewLineHandling.Replace,
-        .Encoding = Encoding.UTF8
+        .Encoding = New UTF8Encoding(False)
       }
       Using w As XmlWriter = Xml.XmlWriter.Create(m, options)
         doc.Save(w)
