@@ -119,7 +119,7 @@ Namespace Financials
                     Return 0
                 End If
                 Dim PostedID As Long = Portal.GetItemIDbyGUID("430af064-8fd8-41da-8d73-d327af625986")
-                Dim swg_date As String = BusinessProperty.GetTimeStamp(GetDateStartAccountingPeriod(CompanyID), DateFormat.ShortDate)
+                Dim swg_date As String = BusinessProperty.GetTimeStamp(GetDateStartAccountingPeriod(CompanyID, DateTo), DateFormat.ShortDate)
                 ' Counts posted documents plus document fdID even if it is not posted, drops
                 ' document sfdID, and drops the items listed in fdiID along with items related to
                 ' them. fdiID is inserted verbatim into IN (...), so it must be a non-empty
@@ -323,9 +323,9 @@ Namespace Financials
             Dim sw As System.IO.StreamWriter
             Dim PathToFile As String
             Try
-                ' Dots and colons from the culture's general date format are replaced so the
+                ' Dots, colons and slashes from the culture's general date format are replaced so the
                 ' timestamp can form part of a file name.
-                PathToFile = Portal.TempPath & "LogCreateRoundingEntries-" & DateTime.Now.ToString("G").Replace(".", "-").Replace(":", "-") & ".txt"
+                PathToFile = Portal.TempPath & "LogCreateRoundingEntries-" & DateTime.Now.ToString("G").Replace(".", "-").Replace(":", "-").Replace("/", "-") & ".txt"
                 sw = IO.File.CreateText(PathToFile)
                 Dim sSQL As String = "SELECT SumBC, SumCC, DocCurrID, FinancialDocument_Cancellation, FinancialDocument_ID, FinancialDocument_Number,FinancialDocument_Company_ID FROM "
                 sSQL = sSQL & "(SELECT FinancialDocumentItem_FinancialDocument_ID, SUM(FinancialDocumentItem_AmountBC*FinancialDocumentItem_FinancialAccountSign) AS SumBC, SUM(FinancialDocumentItem_AmountCC*FinancialDocumentItem_FinancialAccountSign) AS SumCC, MAX(FinancialDocumentItem_Currency_ID) AS DocCurrID FROM terpFinancialDocumentsItems "
@@ -333,7 +333,7 @@ Namespace Financials
                 ' with its account signs.
                 sSQL = sSQL & "GROUP BY FinancialDocumentItem_FinancialDocument_ID HAVING MAX(FinancialDocumentItem_FinancialTransfer_ID) IS NULL) AS tfdi "
                 sSQL = sSQL & "INNER JOIN terpFinancialDocuments ON tfdi.FinancialDocumentItem_FinancialDocument_ID=FinancialDocument_ID AND FinancialDocument_Status_Dimension_ID=[{GetItemIDByGuid(430af064-8fd8-41da-8d73-d327af625986)}] "
-                sSQL = sSQL & "WHERE SumBC <> 0 OR SumCC <> 0 AND [{SQLTemplate.FinancialDocument.WhereInAccountingPeriod}] ORDER BY FinancialDocument_Number"
+                sSQL = sSQL & "WHERE (SumBC <> 0 OR SumCC <> 0) AND [{SQLTemplate.FinancialDocument.WhereInAccountingPeriod}] ORDER BY FinancialDocument_Number"
 
                 Dim tbl As Table = GetTable(sSQL)
                 sw.WriteLine(tbl.ToString)
@@ -353,11 +353,11 @@ Namespace Financials
             Try
                 Using dbs = Portal.CreateTransactionalDBScript()
 
-                    Dim sSQL As String = "SELECT SumBC, SumCC, DocCurrID, FinancialDocument_Cancellation, FinancialDocument_ID, FinancialDocument_Number,FinancialDocument_Company_ID FROM "
+                    Dim sSQL As String = "SELECT SumBC, SumCC, DocCurrID, FinancialDocument_Cancellation, FinancialDocument_ID, FinancialDocument_Number,FinancialDocument_Company_ID, FinancialDocument_Date FROM "
                     sSQL = sSQL & "(SELECT FinancialDocumentItem_FinancialDocument_ID, SUM(FinancialDocumentItem_AmountBC*FinancialDocumentItem_FinancialAccountSign) AS SumBC, SUM(FinancialDocumentItem_AmountCC*FinancialDocumentItem_FinancialAccountSign) AS SumCC, MAX(FinancialDocumentItem_Currency_ID) AS DocCurrID FROM terpFinancialDocumentsItems "
                     sSQL = sSQL & "GROUP BY FinancialDocumentItem_FinancialDocument_ID HAVING MAX(FinancialDocumentItem_FinancialTransfer_ID) IS NULL) AS tfdi "
                     sSQL = sSQL & "INNER JOIN terpFinancialDocuments ON tfdi.FinancialDocumentItem_FinancialDocument_ID=FinancialDocument_ID AND FinancialDocument_Status_Dimension_ID=[{GetItemIDByGuid(430af064-8fd8-41da-8d73-d327af625986)}]"
-                    sSQL = sSQL & "WHERE SumBC <> 0 OR SumCC <> 0 AND [{SQLTemplate.FinancialDocument.WhereInAccountingPeriod}] ORDER BY FinancialDocument_Number"
+                    sSQL = sSQL & "WHERE (SumBC <> 0 OR SumCC <> 0) AND [{SQLTemplate.FinancialDocument.WhereInAccountingPeriod}] ORDER BY FinancialDocument_Number"
 
                     Dim tbl As Table = GetTable(sSQL)
 
@@ -377,21 +377,22 @@ Namespace Financials
                             Throw New InvalidOperationException("Creating rounding correction entries: cancellation financial documents are not supported")
                         End If
 
-                        ' Company and document date are not passed, so CreateRoundingEntry reads
-                        ' them from this object's own properties for the exchange rates. A failing
-                        ' document shows its message and the loop goes on with the next.
-                        CreateRoundingEntries(CompCurrID, dbs, FinancialDocumentID, "", sumBC, sumCC, DocCurrID)
+                        ' Company and document date are taken from each document for the
+                        ' exchange rates. A failing document shows its message and the loop goes
+                        ' on with the next.
+                        CreateRoundingEntries(CompCurrID, dbs, FinancialDocumentID, "", sumBC, sumCC, DocCurrID, CompanyID, CDate(tbl.GetValue(i, "FinancialDocument_Date")))
 
                     Next
 
                     ' Executed once after the loop, so all entries are written together. An
                     ' exception anywhere earlier, including the cancellation check, leaves the
-                    ' script unexecuted and is only logged.
+                    ' script unexecuted; it is logged and shown to the user.
                     dbs.Execute()
 
                 End Using
             Catch ex As Exception
                 Portal.Trace.Log(ex, Me)
+                MsgBox(ex.Message)
             End Try
         End Sub
 
