@@ -186,9 +186,9 @@ ORDER BY PurchaseDocument_Date, PurchaseDocument_BOID, PurchaseDocument_Number"
         If transferId = 0 Then
             Throw New ArgumentException("transferId")
         End If
-        ' When the query loads no rows, this throws, and the throw leaves Transfer unhandled.
+        ' When the query loads no rows, there is nothing to transfer and an empty result is returned.
         If t.RowCount = 0 Then
-            Throw New ArgumentException("At least of document is required for transfer")
+            Return New GeneralLedgerTransferResults(0)
         End If
 
         Dim result As New GeneralLedgerTransferResults(t.RowCount)
