@@ -210,7 +210,7 @@ Namespace Financials.Reports
 
                     For Each Prop As BusinessProperty In Properties.GetProperties
                         If Prop.Name.StartsWith("Runtime_IsCriterion") AndAlso CBool(Prop.Value) Then
-                            Dim Grid As TreeGrid
+                            Dim Grid As TreeGrid = Nothing
                             ' The container name is derived from the property name:
                             ' "Runtime_IsCriterion" and "_Dimension" are removed and "Container"
                             ' and "s" are wrapped around the rest. For example,
@@ -233,9 +233,9 @@ Namespace Financials.Reports
 
                                 End If
                             Next
-                            ' If a checked criterion has no grid in its container, that criterion
-                            ' adds nothing to the filter.
-                            If Not Grid Is Nothing Then
+                            ' If a checked criterion has no grid in its container, or no rows are
+                            ' selected in it, that criterion adds nothing to the filter.
+                            If Not Grid Is Nothing AndAlso Grid.GetSelectedIDs.Length > 0 Then
                                 CriterionFilterSQL = CriterionFilterSQL & " AND "
                                 ' Unlike the container key, the column name keeps "_Dimension".
                                 ' For example, Runtime_IsCriterionBusinessUnit_Dimension becomes
