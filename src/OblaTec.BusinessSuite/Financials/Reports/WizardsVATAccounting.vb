@@ -98,8 +98,10 @@ Namespace Financials.Reports
             End If
             If UserSettings.KeyExists("Runtime_TaxcodeChart_ID") Then
                 Dim taxcodeChartId As Long = UserSettings.GetLong("Runtime_TaxcodeChart_ID")
-                ' The stored chart is restored only when its company matches the current one.
-                If CLng(Properties("Runtime_Company_ID").Value) = CLng(Portal.GetSQLValue("SELECT TaxcodeChart_Company_ID FROM terpTaxcodesCharts WHERE TaxcodeChart_ID=" & taxcodeChartId)) Then
+                ' The stored chart is restored only when its company matches the current one or it has no company.
+                ' A stored chart that no longer exists gives no row (Nothing); a shared chart's null company reads as DBNull or 0.
+                Dim chartCompanyId As Object = Portal.GetSQLValue("SELECT TaxcodeChart_Company_ID FROM terpTaxcodesCharts WHERE TaxcodeChart_ID=" & taxcodeChartId)
+                If chartCompanyId IsNot Nothing AndAlso (IsDBNull(chartCompanyId) OrElse CLng(chartCompanyId) = 0 OrElse CLng(Properties("Runtime_Company_ID").Value) = CLng(chartCompanyId)) Then
                     Properties("Runtime_TaxcodeChart_ID").Value = taxcodeChartId
                 End If
             End If
