@@ -47,7 +47,7 @@ Namespace Financials
                 "FROM terpCompaniesFinancialAccounts" & vbCrLf &
                 "INNER JOIN terpFinancialAccounts ON CompanyFinancialAccount_FinancialAccount_ID = FinancialAccount_ID" & vbCrLf &
                 "WHERE CompanyFinancialAccount_Company_ID = " & Properties("Runtime_Company_ID").ValueAsInt64 &
-                "AND CompanyFinancialAccount_Document_BusinessObject_ID = " & Properties("Runtime_Document_BusinessObject_ID").ValueAsInt64
+                " AND CompanyFinancialAccount_Document_BusinessObject_ID = " & Properties("Runtime_Document_BusinessObject_ID").ValueAsInt64
             Dim t As Tools.Table = Portal.GetTable(tSQL)
             BuildCompanyFinancialAccountListFromTable(t)
         End Sub
