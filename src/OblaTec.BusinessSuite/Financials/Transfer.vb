@@ -4,6 +4,8 @@ Public Class Transfer
 
     Dim PreviewDateFrom As Date
     Dim PreviewDateTo As Date
+    Dim PreviewTransferDebtors As Boolean
+    Dim PreviewTransferCreditors As Boolean
     ''' <summary>
     ''' Starting with an empty array lets the first SequenceEqual run without a Nothing check.
     ''' </summary>
@@ -228,10 +230,10 @@ Public Class Transfer
         ' Sorting makes the comparison below ignore the order in which companies were selected.
         Dim newCompaniesSelection As Long() = selectedCompanyIds.OrderBy(Function(x) x).ToArray()
 
-        ' The grids are rebuilt only when the companies or the dates differ from the last preview.
-        ' A change to the debtor or creditor flags alone does not pass this check.
-        If Not PreviewCompanyIds.SequenceEqual(newCompaniesSelection) OrElse PreviewDateFrom <> Properties("Runtime_FromDate").ValueAsDateTime OrElse PreviewDateTo <> Properties("Runtime_UpToDate").ValueAsDateTime Then
-            'Companies or dates changed
+        ' The grids are rebuilt only when the companies, the dates or the debtor and creditor flags
+        ' differ from the last preview.
+        If Not PreviewCompanyIds.SequenceEqual(newCompaniesSelection) OrElse PreviewDateFrom <> Properties("Runtime_FromDate").ValueAsDateTime OrElse PreviewDateTo <> Properties("Runtime_UpToDate").ValueAsDateTime OrElse PreviewTransferDebtors <> Properties("Runtime_TransferDebtors").ValueAsBoolean OrElse PreviewTransferCreditors <> Properties("Runtime_TransferCreditors").ValueAsBoolean Then
+            'Companies, dates or flags changed
             If Not newCompaniesSelection.Any() Then 'No selection - Show nothing
                 ' String.Join on an empty array would give "IN ()", which is invalid SQL, so the
                 ' single element 0 yields "IN (0)" instead. Because {0} is then stored as the last
@@ -243,6 +245,8 @@ Public Class Transfer
             PreviewDateFrom = Properties("Runtime_FromDate").ValueAsDateTime
             PreviewDateTo = Properties("Runtime_UpToDate").ValueAsDateTime
             PreviewCompanyIds = newCompaniesSelection
+            PreviewTransferDebtors = Properties("Runtime_TransferDebtors").ValueAsBoolean
+            PreviewTransferCreditors = Properties("Runtime_TransferCreditors").ValueAsBoolean
 
             Dim fromDate As String = Properties("Runtime_FromDate").GetValueSQL()
             Dim toDate As String = Properties("Runtime_UpToDate").GetValueSQL()
