@@ -91,6 +91,7 @@ Namespace Financials
 
 				        Dim tgCompanies As TreeGrid = DirectCast(Host.Control("TGCompanies"), TreeGrid)
 						Dim compIDs() as Long = tgCompanies.GetSelectedIDs()
+						If compIDs.Length = 0 Then Exit Sub
 						Dim compIDstring = TextConverter.Join(compIDs, ",")
 
 						Dim sql As String
