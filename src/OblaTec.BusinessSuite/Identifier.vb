@@ -176,12 +176,12 @@ Public Class Identifier
     End Function
 
     ''' <summary>
-    ''' A node is created for this folder only when parentID is a ResolveID. A plain ID is used
-    ''' as it is, and subfolders receive the same parentID.
+    ''' A node is created for every folder below the selected root; the root folder uses
+    ''' parentID as it is, and each subfolder receives its own node as parentID.
     ''' </summary>
     Public Shared Sub ImportFolder(ByVal item As BusinessItem, ByVal parentID As Object, ByVal dbs As DBScript, ByVal dir As DirectoryInfo, ByRef currentPos As Long, ByVal total As Long, pathLength As Integer,
                             backgroundProcess As IBackgroundProcess)
-        If TypeOf parentID Is ResolveID Then
+        If dir.FullName.Length > pathLength Then
             Dim bi As BusinessItem = item.CreateItem("bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b", True)
             bi.Properties.Item("Dimension_Parent_Dimension_ID").Value = parentID
             bi.Properties.Item("Caption_Caption01").Value = dir.Name
@@ -216,6 +216,10 @@ Public Class Identifier
             Dim dstPath As String = bi.GetLocalCopyPath & s.Name
             Try
                 AddFileToIdent(bi, dbs, parentID, s, dir.FullName, False)
+            Catch exc As Exception
+                dbs.Portal.Trace.Log(exc, "Error importing file: " & s.FullName, Nothing)
+            End Try
+            Try
                 Dim file As New FileInfo(dstPath)
                 ' The read-only flag is cleared first because FileInfo.Delete fails on
                 ' read-only files. The directory is deleted only if it is then empty.
