@@ -184,12 +184,22 @@ Public Class IdentifierBase
 				Throw New InvalidConstraintException("The hierarchy of business objects of type Identifier is invalid.")
 			Else
 				allChildrenList.Add(childDimension)
-				allChildrenList.AddRange(GetAllChildren(tool, childDimension))
+				CollectChildren(tool, childDimension, allChildrenList)
 			End If
 		Next
 
 		Return allChildrenList
 	End Function
+
+	Private Shared Sub CollectChildren(tool As HierarchicalTableTool, parentDimensionId As Long, allChildrenList As List(Of Long))
+		For Each childDimension As Long In tool.GetChildren(parentDimensionId)
+			If allChildrenList.Contains(childDimension) Then
+				Throw New InvalidConstraintException("The hierarchy of business objects of type Identifier is invalid.")
+			End If
+			allChildrenList.Add(childDimension)
+			CollectChildren(tool, childDimension, allChildrenList)
+		Next
+	End Sub
 
 	Public Shared Shadows Sub OnAddActionsMenu(sharedactions As BusinessObjects.SharedActions, ItemID As Long, boi As BusinessObjectInfo)
 		If sharedactions.MenuItem.KeyExists("propertychange") Then
