@@ -177,7 +177,7 @@ Namespace ImportExport
                 Dim productVariantId As Long = CLng(contractPosition.Properties("SalesDocumentItem_ProductVariant_ID").Value)
 
                 ' Produktvariante suchen
-                If productVariantId = 0 Then
+                If productVariantId = 0 AndAlso Trim(Me.GetValue(m_ExcelDataRowIndex, "SalesDocumentItem_ProductVariant_ID") & "") <> "" Then
                     ' A variant ID of 0 after SetValues means the variant cell is read as a
                     ' variant code of the row's product. For example, " l " matches the code "L"
                     ' after trimming.
