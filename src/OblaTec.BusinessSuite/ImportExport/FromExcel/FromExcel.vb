@@ -114,7 +114,7 @@ Namespace ImportExport.FromExcel
 
                     If AccountID = 0 Then
                         Throw New Exception(Replace(m_BItem.GetCaptionByKey("AccountNotExisting"), "[{AccountNumber}]", Value, 1, -1, CompareMethod.Text))
-                    ElseIf Me.ImportOption = ImportOptionEnum.OverrideExistingData OrElse Me.ImportOption = ImportOptionEnum.OverrideOnlyExistingData Then
+                    ElseIf (Me.ImportOption = ImportOptionEnum.OverrideExistingData OrElse Me.ImportOption = ImportOptionEnum.OverrideOnlyExistingData) AndAlso ToBItem.ID <> 0 Then
                         If ToBItem.Properties("AccountContact_Account_ID").ManagedValue <> AccountID Then
                             Dim msg As String = Me.m_BItem.GetCaptionByKey("AccountUpdateNotAllowed")
                             Dim ItemOldAccountNumber As String = String.Empty
