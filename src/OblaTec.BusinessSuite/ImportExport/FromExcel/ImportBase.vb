@@ -446,7 +446,7 @@ Namespace ImportExport.FromExcel
 
                 BW2Global.FileTools.AssertPathExists(FilePath, False)
 
-                Dim FileName As String = "Log_" & m_LogName & "_" & Format(Date.Now, "yyyyMMdd_hhmmss")
+                Dim FileName As String = "Log_" & m_LogName & "_" & Format(Date.Now, "yyyyMMdd_HHmmss")
                 Dim FileExt As String = ".xls"
 
                 Log.SaveAs = BW2Browser.Tools.Log.SaveType.Excel
