@@ -26,7 +26,7 @@ Namespace ImportExport.FromExcel
                     If (myValueID <> 0) Then
                         ToBItem.Properties("Lookup_Filter_Dimension_ID").ManagedValue = myValueID
                     Else
-                        Throw New Exception(Replace("Value not found", "[{Dimension_Code}]", Value, 1, -1, CompareMethod.Text))
+                        Throw New Exception(Replace("Value '[{Dimension_Code}]' not found", "[{Dimension_Code}]", Value, 1, -1, CompareMethod.Text))
                     End If
             End Select
         End Sub
