@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports OblaTec.BW2Browser
 Imports OblaTec.BW2Browser.Portal
 Imports OblaTec.BW2Browser.Tools
@@ -63,15 +64,7 @@ Namespace ImportExport
 
         Private Function ValidateSQL(SQL As String) As String
             If (SQL.StartsWith("select", StringComparison.InvariantCultureIgnoreCase) = True) Then
-                If InStr(SQL, "insert", vbTextCompare) > 0 Or
-                    InStr(SQL, "update", vbTextCompare) > 0 Or
-                    InStr(SQL, "delete", vbTextCompare) > 0 Or
-                    InStr(SQL, "create", vbTextCompare) > 0 Or
-                    InStr(SQL, "alter", vbTextCompare) > 0 Or
-                    InStr(SQL, "drop", vbTextCompare) > 0 Or
-                    InStr(SQL, "execute", vbTextCompare) > 0 Or
-                    InStr(SQL, " use ", vbTextCompare) > 0 Or
-                    InStr(SQL, "declare", vbTextCompare) > 0 Then
+                If Regex.IsMatch(SQL, "\b(insert|update|delete|create|alter|drop|exec|execute|truncate|merge|grant|revoke|use|declare)\b", RegexOptions.IgnoreCase) Then
                     Throw New InvalidDataException(Me.GetCaptionByKey("InvalidSQLdeclaration"))
                 Else
                     Return SQL
