@@ -172,6 +172,8 @@ Namespace Interfaces.BELLERO
             ' SetProperty, mapping or commit.
             m_dbs = Portal.CreateDBScript()
 
+            m_IdentifierHelper.AsThreadSafe = Me.AsThreadSafe
+
             If Me.AsThreadSafe Then
                 'never scans  module structure .it crashes when two Commit Intermediates happen at the same time
                 m_dbs.AutomaticCacheUpdate = False
@@ -402,8 +404,8 @@ Namespace Interfaces.BELLERO
             MyBase.New(Portal, DefaultIdentifierLanguageCode)
             m_Import = Import
             ' The helper copies AsThreadSafe here, while ImportBase's constructor is still
-            ' running, so it always gets False. Setting the import's flag later does not reach the
-            ' helper.
+            ' running, so it always gets False. Setting the import's flag later reaches the helper
+            ' when DisposeAndInitDBS runs.
             Me.AsThreadSafe = m_Import.AsThreadSafe
         End Sub
 
