@@ -87,13 +87,12 @@ Namespace Interfaces.BELLERO.FromFile
                 '----- Extract all data
                 Dim al As New ArrayList()
                 Dim i As Integer = 0
-                ' Reading stops at the first empty line or at end of file. Rows after a blank line
-                ' are never imported.
+                ' Reading stops at end of file; empty lines are skipped.
                 Dim line As String = oStrRd.ReadLine()
-                While line <> ""
+                While Not line Is Nothing
                     i += 1
                     m_LogAtRow = i
-                    al.Add(line)
+                    If line <> "" Then al.Add(line)
                     line = oStrRd.ReadLine()
                 End While
                 ' Each row has its own Try, so a failing row is logged and the remaining rows
@@ -129,7 +128,7 @@ Namespace Interfaces.BELLERO.FromFile
                 If oStrRd IsNot Nothing Then oStrRd.Close()
                 If FileRenameRequired Then
                     ' "_ld" plus a timestamp marks the file as loaded.
-                    RenameFile(FilePath, "_ld" & Format(DateTime.Now, "ddMMyyy_hhmm"))
+                    RenameFile(FilePath, "_ld" & Format(DateTime.Now, "ddMMyyy_HHmm"))
                 End If
             End Try
         End Sub
