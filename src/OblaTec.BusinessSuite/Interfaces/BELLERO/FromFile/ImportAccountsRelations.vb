@@ -80,10 +80,10 @@ Public Class ImportAccountsRelations
             Dim LineNumber As Integer = 0
 
             Dim line As String = sr.ReadLine
-            While (line <> "")
+            While Not line Is Nothing
                 LineNumber = LineNumber + 1
                 m_LogAtRow = LineNumber
-                AllLines.Add(line)
+                If line <> "" Then AllLines.Add(line)
 
                 line = sr.ReadLine
             End While
@@ -125,7 +125,7 @@ Public Class ImportAccountsRelations
             End If
             If Not sr Is Nothing Then sr.Close()
             If DataFromFile = True Then
-                RenameFile(FilePath, "_ld" & Format(DateTime.Now, "ddMMyyy_hhmm"))
+                RenameFile(FilePath, "_ld" & Format(DateTime.Now, "ddMMyyy_HHmm"))
             End If
         End Try
 
@@ -320,6 +320,7 @@ Public Class ImportAccountsRelations
                                 itemID = GetItemIDByCode(pValue, m_tbDimensionPriority, "Dimension_ID", "Dimension_Code", [single])
                             Else
                                 m_LogText.Append("Convert for '" & [single] & "' not implemented").Append(" - At " & m_LogAtRow).Append(vbCrLf)
+                                Continue For
                             End If
                             bi.Properties([single]).ManagedValue = itemID
                         Case Else
