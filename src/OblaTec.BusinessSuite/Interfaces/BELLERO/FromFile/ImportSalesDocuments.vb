@@ -81,11 +81,10 @@ Namespace Interfaces.BELLERO.FromFile
                 Dim Lines As New ArrayList
                 Dim i2 As Int32 = 0
                 Dim Line As String = sr.ReadLine
-                ' Reading stops at end of file or at the first empty line. Rows after a blank line
-                ' are ignored.
-                Do While Line <> ""
+                ' Reading stops at end of file; empty lines are skipped.
+                Do While Not Line Is Nothing
                     i2 += 1 : m_LogAtRow = i2
-                    Lines.Add(Line)
+                    If Line <> "" Then Lines.Add(Line)
                     Line = sr.ReadLine
                 Loop
                 Dim PreviousKeyError As String = ""
@@ -135,6 +134,13 @@ Namespace Interfaces.BELLERO.FromFile
                         PreviousKeyError = Key
                         DisposeAndInitDBS()
                         m_LogText.Append("Error " & ex.Message).Append(" - At " & m_LogAtRow).Append(vbNewLine)
+                        m_PreviousKey = ""
+                        m_Positions.Clear()
+                        m_CurrentSalesDocBItemID = 0L
+                        If m_CurrentSalesDocBItem IsNot Nothing Then
+                            m_CurrentSalesDocBItem.Close()
+                            m_CurrentSalesDocBItem = Nothing
+                        End If
                     End Try
                 Next
 
@@ -161,7 +167,7 @@ Namespace Interfaces.BELLERO.FromFile
                 End If
 
                 If sr IsNot Nothing Then sr.Close()
-                If bRecordsUpdated Then RenameFile(FilePath, "_ld" & Format(DateTime.Now, "ddMMyyy_hhmm"))
+                If bRecordsUpdated Then RenameFile(FilePath, "_ld" & Format(DateTime.Now, "ddMMyyy_HHmm"))
             End Try
 
         End Sub
@@ -313,7 +319,7 @@ Namespace Interfaces.BELLERO.FromFile
 
             ' This applies only to positions, because only they have a quantity property.
             If m_HasTotalPrizeColumn AndAlso bi.Properties.Exists("SalesDocumentItem_Quantity") Then
-                Dim Quantity As Integer = bi.Properties("SalesDocumentItem_Quantity").Value
+                Dim Quantity As Decimal = bi.Properties("SalesDocumentItem_Quantity").Value
                 ' A quantity of 0 is stored as 1 so that the price basis is never zero.
                 If Quantity = 0 Then
                     Quantity = 1
