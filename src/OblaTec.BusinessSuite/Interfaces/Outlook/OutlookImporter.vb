@@ -94,13 +94,15 @@ Namespace Interfaces.Outlook
                     Me.Host.Control("ButtonImportInbox").Enabled = True
                     Me.Host.Control("ButtonStop").Enabled = False
                     Me.Host.GetFormHost.AllowHide = True
-                    Me.m_running = False
                 End If
+                Me.m_running = False
                 SetProgress("")
+            End Try
+            If Not (Me.m_stop) Then
                 MsgBox("ImportComplete", "Prime", New MessageBoxStyle() _
                    , MessageBoxButtonStyle.OKOnly _
                  , Nothing, "")
-            End Try
+            End If
         End Sub
 
         Private Function CountFolderItems(f As Object) As Int32
@@ -427,8 +429,13 @@ Namespace Interfaces.Outlook
                                                     fi1.Attributes = fi1.Attributes And Not FileAttributes.ReadOnly
                                                     fi1.Delete()
                                                     Directory.Delete(TempPath, True)
-                                                Catch
-
+                                                Catch exImg As Exception
+                                                    b_isAtt(iatt) = False
+                                                    Portal.Trace.Log(exImg, Me)
+                                                    Try
+                                                        Directory.Delete(TempPath, True)
+                                                    Catch
+                                                    End Try
                                                 End Try
                                             End If
 se:
@@ -457,6 +464,7 @@ se:
                                                         DBS.AddSQL("INSERT INTO tbw2ItemsActions ( ItemAction_Item_ID, ItemAction_Session_ID, ItemAction_ActionGuid, ItemAction_Open_Item_ID ) " &
                                                 "VALUES ( " & activity.ID & ", " & Portal.SessionID & ", @1, NULL )", ex.Message)
                                                     Catch ex As Exception
+                                                        Portal.Trace.Log(ex, Me)
                                                     End Try
 
                                                     Me.Application.DoEvents(False)
