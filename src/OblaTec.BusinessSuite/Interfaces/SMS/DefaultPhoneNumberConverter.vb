@@ -22,10 +22,10 @@ Namespace Interfaces.SMS
         Public Function IsInCanonicalForm(number As String) As Boolean Implements IPhoneNumberConverter.IsInCanonicalForm
             ' Must start with "+" and end with a digit. At most one separator from "-", "|", "/"
             ' or whitespace may stand between digit groups.
-            Dim regex As System.Text.RegularExpressions.Regex = New System.Text.RegularExpressions.Regex("^\+([0-9]+[-|\s|/]{0,1})+[0-9]$")
+            Dim regex As System.Text.RegularExpressions.Regex = New System.Text.RegularExpressions.Regex("^\+[0-9](?:[-|\s/]?[0-9])+$")
             Dim isValid As boolean = false
 
-            If regex.IsMatch(number) Then
+            If number IsNot Nothing AndAlso regex.IsMatch(number) Then
                 Dim numberLen As Integer = number.Replace("-", System.String.Empty).Replace(" ", System.String.Empty).
                     Replace("/", System.String.Empty).Length
                 ' The count includes the "+" and any "|" or non-space whitespace, so 11 to 16
