@@ -320,8 +320,8 @@ Namespace JobEngine
                                 ", (SUM(CASE WHEN [Activity_BOID] = " & emailBOID & " OR [Activity_BOID] = " & calendarBOID & " THEN CAST(COALESCE(d1.Document_Size, 0) AS decimal) + CAST(COALESCE(d2.Document_Size, 0) AS decimal) ELSE 0 END) / 1024.0) AS [EmailAttachmentSizeKB]" & vbCrLf &
                                 " FROM [tbw2ActivitiesDBSizes] WITH (NOLOCK)" & vbCrLf &
                                 " INNER JOIN [terpActivities] WITH (NOLOCK) ON [ActivityDBSize_Activity_ID]=[Activity_ID]" & vbCrLf &
-                    " LEFT JOIN terpDocumentsLinks dl1  WITH (NOLOCK) ON Activity_ID = dl1.DocumentLink_Item_ID" & vbCrLf &
-                    " LEFT JOIN terpDocuments d1 WITH (NOLOCK) ON d1.Document_ID = dl1.DocumentLink_Document_ID AND d1.Document_IsAttachment = 1 AND d1.Document_IsArchived = 0" & vbCrLf &
+                    " LEFT JOIN (SELECT dl.DocumentLink_Item_ID, SUM(CAST(d.Document_Size AS decimal)) AS Document_Size FROM terpDocumentsLinks dl WITH (NOLOCK)" & vbCrLf &
+                    " INNER JOIN terpDocuments d WITH (NOLOCK) ON d.Document_ID = dl.DocumentLink_Document_ID AND d.Document_IsAttachment = 1 AND d.Document_IsArchived = 0 GROUP BY dl.DocumentLink_Item_ID) d1 ON Activity_ID = d1.DocumentLink_Item_ID" & vbCrLf &
                     " LEFT JOIN terpDocuments d2 WITH (NOLOCK) ON d2.Document_ID = Activity_EmbeddedPictures_Document_ID AND d2.Document_IsAttachment = 1 AND d2.Document_IsArchived = 0" & vbCrLf &
                     " GROUP BY [Activity_AssignedTo_Personnel_ID], [Activity_AssignedTo_Team_ID]" & vbCrLf &
                     " ORDER BY [Activity_AssignedTo_Personnel_ID]"
