@@ -95,7 +95,7 @@ Namespace JobEngine.FileImport
                 ' last about 99. Example: 4 files, third one done (fileProgress 2): 1 + 198 \ 4 =
                 ' 50. fileScope cannot be zero here, because the loop only runs when one of the
                 ' arrays holds a file.
-                LogJobMessage(filePath, fileProgress, 0, 1 + (99 * fileProgress \ fileScope), m_MappingObjectName, 0)
+                LogJobMessage(filePath, fileProgress, 0, fileScope, m_MappingObjectName, 0)
 
 MoveToNextImportFile:
                 fileProgress += 1
@@ -121,7 +121,7 @@ MoveToNextImportFile:
                 p.ImportData()
                 p.ReportIntermediateCommitsDelegate = Nothing
 
-                LogJobMessage(filePath, fileProgress, 0, 1 + (99 * fileProgress \ fileScope), m_MappingObjectName, 0)
+                LogJobMessage(filePath, fileProgress, 0, fileScope, m_MappingObjectName, 0)
 
 MoveToNextIdentifiersFile:
                 fileProgress += 1
@@ -147,7 +147,7 @@ MoveToNextIdentifiersFile:
                 p.ImportData()
                 p.ReportIntermediateCommitsDelegate = Nothing
 
-                LogJobMessage(filePath, fileProgress, 0, 1 + (99 * fileProgress \ fileScope), m_MappingObjectName, 0)
+                LogJobMessage(filePath, fileProgress, 0, fileScope, m_MappingObjectName, 0)
 
 MoveToNextRelationsFile:
                 fileProgress += 1
@@ -233,7 +233,7 @@ MoveToNextRelationsFile:
                 p.ReportIntermediateCommitsDelegate = Nothing
 
                 ' Same progress formula as for accounts; fileScope is at least 1 inside the loop.
-                LogJobMessage(filePath, fileProgress, 0, 1 + (99 * fileProgress \ fileScope), m_MappingObjectName, 0)
+                LogJobMessage(filePath, fileProgress, 0, fileScope, m_MappingObjectName, 0)
 
 MoveToNextImportFile:
                 fileProgress += 1
@@ -259,7 +259,7 @@ MoveToNextImportFile:
                 p.ImportData()
                 p.ReportIntermediateCommitsDelegate = Nothing
 
-                LogJobMessage(filePath, fileProgress, 0, 1 + (99 * fileProgress \ fileScope), m_MappingObjectName, 0)
+                LogJobMessage(filePath, fileProgress, 0, fileScope, m_MappingObjectName, 0)
 
 MoveToNextOffersFile:
                 fileProgress += 1
@@ -285,7 +285,7 @@ MoveToNextOffersFile:
                 p.ImportData()
                 p.ReportIntermediateCommitsDelegate = Nothing
 
-                LogJobMessage(filePath, fileProgress, 0, 1 + (99 * fileProgress \ fileScope), m_MappingObjectName, 0)
+                LogJobMessage(filePath, fileProgress, 0, fileScope, m_MappingObjectName, 0)
 
 MoveToNextContractsFile:
                 fileProgress += 1
