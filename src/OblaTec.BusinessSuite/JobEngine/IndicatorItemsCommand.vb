@@ -46,9 +46,9 @@ Namespace JobEngine
                         Dim propname As String = CStr(t.GetValue(i, "IndicatorEngineEntry_PropertyName"))
                         DoProcessingStep(code, propname, patch)
                         Portal.Trace.Log("IndicatorEngine " & code & " for " & propname, Nothing)
-                        ' Stopping is checked here only every 1000 rules, starting with the first;
+                        ' Stopping is checked here after each rule;
                         ' DoProcessingStep also checks after each rule.
-                        If i Mod 1000 = 0 AndAlso ServiceStopping() Then
+                        If ServiceStopping() Then
                             Status = ResultCode.Interrupted
                             Return
                         End If
