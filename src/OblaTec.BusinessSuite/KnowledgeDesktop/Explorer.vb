@@ -325,12 +325,14 @@ Namespace KnowledgeDesktop
             Dim tagFolderIds As Dictionary(Of Long, Tuple(Of Integer, Nortavex.Business.Common.BusinessItemCountInfo)) =
                 New Dictionary(Of Long, Tuple(Of Integer, Nortavex.Business.Common.BusinessItemCountInfo))
             Dim matrixRow As Dictionary(Of Long, Integer) = New Dictionary(Of Long, Integer)
+            Dim processed As New Hashtable
 
             ' RefreshExplorerData can swap m_origViews from another thread, so the view rows are
             ' read under the lock. The count manager calls below happen outside it.
             SyncLock Me
                 For Each o As DictionaryEntry In ht
 
+                    processed(o.Key) = o.Value
                     Dim item_id As Long = CLng(o.Key)
                     Dim row As Integer = m_origViews.GetRowIndex(item_id, "View_ID")
 
@@ -424,9 +426,11 @@ Namespace KnowledgeDesktop
                         Next
 
                     End If
-                    ' ht is m_htInvalidatedCounts. Clearing it under the lock leaves ValidateData
-                    ' nothing to do until new invalidations arrive.
-                    ht.Clear()
+                    ' ht is m_htInvalidatedCounts. Only entries still holding the value read above
+                    ' are removed, so values reported in between stay pending for ValidateData.
+                    For Each o As DictionaryEntry In processed
+                        If Object.Equals(ht(o.Key), o.Value) Then ht.Remove(o.Key)
+                    Next
                 End SyncLock
             Catch
             End Try
@@ -1015,6 +1019,7 @@ Namespace KnowledgeDesktop
             MyBase.OnLayoutComplete()
 
             Try
+                DisposeEMailFileWatcher()
                 ' Only the main, interactive explorer watches the pickup directory.
                 If IsMainExplorer() AndAlso Application.Interactive AndAlso IsEmailIntegrationActive() AndAlso EMailIntegration.IsIntegrationPresent() Then
                     Dim mailFileDir = Tools.EMailIntegration.GetEnsuredMailFileDirectory()
@@ -1087,6 +1092,7 @@ Namespace KnowledgeDesktop
 
                 m_App = Nothing
                 m_Portal = Nothing
+                DisposeEMailFileWatcher()
 
                 DisposeMailNotification()
             End If
@@ -1100,6 +1106,8 @@ Namespace KnowledgeDesktop
 
             m_NotifyIcon.Dispose()
             m_NotifyIcon = Nothing
+
+            DisposeEMailFileWatcher()
 
             If Not m_BusinessItemCountManager Is Nothing Then
                 RemoveHandler m_BusinessItemCountManager.OnExplorerViewCountChanged, AddressOf Me.CountChanged
@@ -2224,6 +2232,15 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
         Public Overridable Function IsEmailIntegrationActive() As Boolean
             Return True
         End Function
+
+        Private Sub DisposeEMailFileWatcher()
+            If Not m_EMailFileWatcher Is Nothing Then
+                m_EMailFileWatcher.EnableRaisingEvents = False
+                RemoveHandler m_EMailFileWatcher.Changed, AddressOf m_EMailFileWatcher_OnChanged
+                m_EMailFileWatcher.Dispose()
+                m_EMailFileWatcher = Nothing
+            End If
+        End Sub
 
         ''' <summary>
         ''' Runs on the watcher's thread; the work is marshalled to the application through
