@@ -190,8 +190,8 @@ Public Class ExplorerView
       End Try
       OpenInHost(Me, Nothing, TGrid.SelectedItemID, TGrid.InnerTable.GetValue("View_Overview_BusinessObject_ID"), OpenItemID, SubStructureID, TGrid.InnerTable.GetValue("View_Caption"), TGrid.InnerTable.GetValue("View_Picturename"))
       TGrid = Nothing
-    Catch
-      'nuttin
+    Catch ex As Exception
+      Portal.Trace.Log(ex, Me)
     End Try
   End Sub
 
@@ -232,7 +232,7 @@ Public Class ExplorerView
         If BOID = 0 Then
           item = StartItem.OpenItem(oib)
           ' Without a given business object ID it is taken from the opened item.
-          BOID = item.BusinessObject.ID
+          If Not item Is Nothing Then BOID = item.BusinessObject.ID
         Else
           item = StartItem.OpenItem(oib, BOID)
         End If
