@@ -162,9 +162,10 @@ Public Class RecycleBinSearch
 
         Try
             ' If Show fails, the new item is closed rather than left open, and the error is
-            ' swallowed.
+            ' logged.
             item.Show(CType(Host.Control("DataHost"), FormHost))
-        Catch
+        Catch ex As Exception
+            Portal.Trace.Log(ex, Me)
             If item IsNot Nothing Then
                 item.Close()
                 item = Nothing
