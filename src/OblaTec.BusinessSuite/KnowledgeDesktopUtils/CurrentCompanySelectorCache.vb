@@ -159,9 +159,9 @@ Public NotInheritable Class CurrentCompanySelectorCache
 	''' </summary>
 	Private Sub Update(Optional initial As Boolean = False)
 		' Reset dictionaries
-		Me.companies = New Dictionary(Of Int32, CompanyPermissions)
-		Me.sites = New Dictionary(Of Int32, CompanyPermissions)
-		Me.companySites = New Dictionary(Of Int32, List(Of Int32))
+		Dim companies As New Dictionary(Of Int32, CompanyPermissions)
+		Dim sites As New Dictionary(Of Int32, CompanyPermissions)
+		Dim companySites As New Dictionary(Of Int32, List(Of Int32))
 
 		m_LanguageId = BW2Browser.Portal.CurrentInstance.User.CurrentLanguageNumber
 
@@ -325,6 +325,10 @@ Public NotInheritable Class CurrentCompanySelectorCache
 				AddSiteToCompany(companySites, CompanyID, 0)
 			Next
 
+			Me.companies = companies
+			Me.sites = sites
+			Me.companySites = companySites
+
 		End SyncLock
 	End Sub
 
@@ -430,8 +434,8 @@ Public NotInheritable Class CurrentCompanySelectorCache
 	Public Function DoesUserHaveCompanyPermission(ByVal CompanyId As Int32, ByVal role As String) As Boolean
 		' When disabled this always returns False, unlike the list methods, which return Nothing.
 		If m_enabled Then
-			If companies.ContainsKey(CompanyId) Then
-				Dim permissions = companies(CompanyId)
+			Dim permissions As CompanyPermissions = Nothing
+			If companies.TryGetValue(CompanyId, permissions) Then
 				Return Me.CheckPermission(permissions, role)
 			Else
 				Return False
@@ -443,8 +447,8 @@ Public NotInheritable Class CurrentCompanySelectorCache
 
 	Public Function DoesUserHaveCompanySitePermission(ByVal CompanySiteId As Int32, ByVal role As String) As Boolean
 		If m_enabled Then
-			If sites.ContainsKey(CompanySiteId) Then
-				Dim permissions = sites(CompanySiteId)
+			Dim permissions As CompanyPermissions = Nothing
+			If sites.TryGetValue(CompanySiteId, permissions) Then
 				Return Me.CheckPermission(permissions, role)
 			Else
 				Return False
