@@ -212,15 +212,15 @@ Partial Public Class LiquidityPlanningReportGenerationService
 
             If weekIndex = 0 Then
                 ' Liquidity is the previous carry-over, or LiquidityAtStartingPoint for the first
-                ' week, plus that week's net change; the carry-over then adds the net change
-                ' again. Start 1000, net 200 gives liquidity 1200 and carry 1400; next week net
-                ' -50 gives 1350 and 1300.
+                ' week, plus that week's net change; the carry-over equals that liquidity.
+                ' Start 1000, net 200 gives liquidity 1200 and carry 1200; next week net
+                ' -50 gives 1150 and 1150.
                 currentLiquidity = reportData.LiquidityAtStartingPoint + netChangeInLiquidityMap(reportData.Weeks(weekIndex).Start)
             Else
                 currentLiquidity = previousWeekCarryOver + netChangeInLiquidityMap(reportData.Weeks(weekIndex).Start)
             End If
 
-            previousWeekCarryOver = netChangeInLiquidityMap(reportData.Weeks(weekIndex).Start) + currentLiquidity
+            previousWeekCarryOver = currentLiquidity
             SetCellValue(sheetData, liquidityRow, excelSheetColumnNames(reportDataStartColumnIndex), currentLiquidity.ToString(CultureInfo.InvariantCulture), CellValues.Number)
             SetCellValue(sheetData, carryOverRow, excelSheetColumnNames(reportDataStartColumnIndex), previousWeekCarryOver.ToString(CultureInfo.InvariantCulture), CellValues.Number)
             reportDataStartColumnIndex += 1
