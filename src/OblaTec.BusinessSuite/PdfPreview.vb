@@ -5,6 +5,7 @@ Imports OblaTec.BW2Browser.Tools
 Imports OblaTec.BW2Browser.BusinessObjects
 Imports OblaTec.BW2Browser.Controls
 Imports OblaTec.BW2Browser.Forms
+Imports System.Threading
 Imports System.Threading.Tasks
 
 ''' <summary>
@@ -15,6 +16,8 @@ Public Class PdfPreview
     Inherits BusinessItem
 
     Private m_DocumentFilePathForPreview As String
+    Private m_LoadGeneration As Integer
+    Private ReadOnly m_LoadLock As New Object()
     Public Sub New()
         MyBase.New()
     End Sub
@@ -32,9 +35,14 @@ Public Class PdfPreview
             Properties("Runtime_Document_ID").Value = Nothing
             Properties("Runtime_File_Path").Value = Nothing
             m_DocumentFilePathForPreview = Nothing
+            Dim generation As Integer = Interlocked.Increment(m_LoadGeneration)
             ' The continuation also runs when the task faults. Both loaders catch their own
             ' errors.
-            Task.Factory.StartNew(Sub() LoadDocumentByOwnerId(itemId, sqlRestriction)).ContinueWith(Sub() LoadDocumentFromPath(), TaskScheduler.FromCurrentSynchronizationContext())
+            Task.Factory.StartNew(Sub() RunLoad(generation, Sub()
+                                                                Properties("Runtime_Document_ID").Value = Nothing
+                                                                m_DocumentFilePathForPreview = Nothing
+                                                                LoadDocumentByOwnerId(itemId, sqlRestriction)
+                                                            End Sub)).ContinueWith(Sub() LoadDocumentFromPathIfCurrent(generation), TaskScheduler.FromCurrentSynchronizationContext())
         End If
     End Sub
 
@@ -44,7 +52,11 @@ Public Class PdfPreview
             Properties("Runtime_Document_ID").Value = newDocumentId
             Properties("Runtime_File_Path").Value = Nothing
             m_DocumentFilePathForPreview = Nothing
-            Task.Factory.StartNew(Sub() LoadDocumentById()).ContinueWith(Sub() LoadDocumentFromPath(), TaskScheduler.FromCurrentSynchronizationContext())
+            Dim generation As Integer = Interlocked.Increment(m_LoadGeneration)
+            Task.Factory.StartNew(Sub() RunLoad(generation, Sub()
+                                                                Properties("Runtime_Document_ID").Value = newDocumentId
+                                                                LoadDocumentById()
+                                                            End Sub)).ContinueWith(Sub() LoadDocumentFromPathIfCurrent(generation), TaskScheduler.FromCurrentSynchronizationContext())
         End If
     End Sub
 
@@ -68,6 +80,7 @@ Public Class PdfPreview
             ' An empty value clears the explicit path but keeps the cached preview path and
             ' whatever the viewer already shows.
             If Not String.IsNullOrEmpty(value) Then
+                Interlocked.Increment(m_LoadGeneration)
                 m_DocumentFilePathForPreview = value
                 Properties("Runtime_Document_ID").Value = Nothing
                 ' Unlike the ID-based loads, this runs synchronously on the caller's thread.
@@ -82,6 +95,20 @@ Public Class PdfPreview
         Properties.Add("Runtime_File_Path", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
     End Sub
 
+
+    Private Sub RunLoad(ByVal generation As Integer, ByVal load As Action)
+        SyncLock m_LoadLock
+            If generation = Interlocked.CompareExchange(m_LoadGeneration, 0, 0) Then
+                load()
+            End If
+        End SyncLock
+    End Sub
+
+    Private Sub LoadDocumentFromPathIfCurrent(ByVal generation As Integer)
+        If generation = m_LoadGeneration Then
+            LoadDocumentFromPath()
+        End If
+    End Sub
 
     Private Sub LoadDocumentById()
         Try
