@@ -135,9 +135,10 @@ Public Class ContactBase
         If (CompanyName <> "") Then
             Dim sql As String = "SELECT Account_ID FROM terpAccounts "
             sql += " WHERE Account_BOID=" & Portal.GetItemIDbyGUID("ac83260e-4585-4df0-bc37-8c90649a4e27")
+            sql += " AND Account_IsIndividualAccount=0"
             sql += " AND LOWER(Account_LastName)=" & FormatText(CompanyName, "lower", True)
             sql += " AND LOWER(Account_City)=" & FormatText(CStr(Properties("PersonnelContact_Company_City").Value) & "", "lower", True)
-            ' This lookup does not filter on Account_IsIndividualAccount. A result of 0 means a
+            ' This lookup only matches non-individual accounts. A result of 0 means a
             ' new company account is created.
             AccountID = CLng(GetSQLValue(sql))
 
@@ -478,8 +479,8 @@ Public Class ContactBase
                         If IsNumeric(NewID) Then
                             dbs.AddSQL("DELETE FROM terpFavoritesMobile WHERE FavoriteMobile_Item_ID=" & strOldID)
                         Else
-                            dbs.AddSQL("UPDATE terpFavoritesMobile SET FavoriteMobile_Item_ID=" & strNewID & "WHERE FavoriteMobile_Item_ID=" & strOldID)
-                            dbs.AddSQL("UPDATE terpReplicationsMappings SET ReplicationMapping_Item_ID=" & strNewID & "WHERE ReplicationMapping_Item_ID=" & strOldID)
+                            dbs.AddSQL("UPDATE terpFavoritesMobile SET FavoriteMobile_Item_ID=" & strNewID & " WHERE FavoriteMobile_Item_ID=" & strOldID)
+                            dbs.AddSQL("UPDATE terpReplicationsMappings SET ReplicationMapping_Item_ID=" & strNewID & " WHERE ReplicationMapping_Item_ID=" & strOldID)
                         End If
                 End Select
         End Select
