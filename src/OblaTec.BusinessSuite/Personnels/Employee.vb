@@ -46,14 +46,18 @@ Namespace Personnels
 					' Registration runs off the event thread. Button states change only after
 					' RegisterWindowsHelloAsync finishes without throwing, and only the creation
 					' date is set; the last-used date is left as it was.
+					Dim uiScheduler As TaskScheduler = TaskScheduler.FromCurrentSynchronizationContext()
 					Task.Run(
 						Async Function()
 							Try
 								Await windowsHelloAuthService.RegisterWindowsHelloAsync()
 
-								Me.Properties("Runtime_PasskeyCreationDate").Value = Date.Today
-								Me.Host.Control("ActivatePasskeyButton").Enabled = False
-								Me.Host.Control("DeletePasskeyButton").Enabled = True
+								Await Task.Factory.StartNew(
+									Sub()
+										Me.Properties("Runtime_PasskeyCreationDate").Value = Date.Today
+										Me.Host.Control("ActivatePasskeyButton").Enabled = False
+										Me.Host.Control("DeletePasskeyButton").Enabled = True
+									End Sub, Threading.CancellationToken.None, TaskCreationOptions.None, uiScheduler)
 							Catch ex As NotSupportedException
 								Me.Portal.Trace.Log(ex.Message)
 								Throw New LocalizableException("WinHelloNotSupportedError")
@@ -189,7 +193,7 @@ Namespace Personnels
 				sql += " AND PersonnelSalutation_ID = " & ItemID
 				Dim t As Tools.Table = Portal.GetTable(sql)
 				If t.RowCount > 0 Then
-					If Me.ID = CInt(t.GetValue(0, "PersonnelSalutation_Item_ID")) Then
+					If Me.ID = CLng(t.GetValue(0, "PersonnelSalutation_Item_ID")) Then
 						Me.Properties("Runtime_PersonnelLetterSalutation").ManagedValue = CStr(t.GetValue(0, "PersonnelSalutation_LetterSalutation1"))
 						Me.Properties("Runtime_PersonnelEmailSalutation").ManagedValue = CStr(t.GetValue(0, "PersonnelSalutation_LetterSalutation2"))
 					End If
