@@ -137,7 +137,7 @@ Namespace Personnels
             If Key = "SetDefaultEmailAccount" Then
                 Dim tg As TreeGrid = DirectCast(Host.Control("TGEmailAccounts"), TreeGrid)
 
-                Dim dbs As DBScript = Portal.CreateDBScript
+                Using dbs As DBScript = Portal.CreateDBScript
                 dbs.AddBeginTransaction()
                 dbs.AddCommitAllTransactionsOnExecute()
                 dbs.AddSQL("UPDATE terpPersonnels SET Personnel_Default_EmailAccount_ID = " & tg.SelectedItemID & " WHERE Personnel_ID=" & ID)
@@ -147,6 +147,7 @@ Namespace Personnels
                 dbs.AddSQL("UPDATE terpEmailAccounts SET EmailAccount_IsDefault=0 WHERE EmailAccount_Item_ID=" & ID)
                 dbs.AddSQL("UPDATE terpEmailAccounts SET EmailAccount_IsDefault=1 WHERE EmailAccount_Item_BOID=" & BusinessObject.ID & " AND EmailAccount_ID=" & tg.SelectedItemID)
                 dbs.Execute()
+                End Using
 
                 Properties("Personnel_Default_EmailAccount_ID").ManagedValue = tg.SelectedItemID
                 tg.RefreshData()
