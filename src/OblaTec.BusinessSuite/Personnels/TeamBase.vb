@@ -28,7 +28,7 @@ Namespace Personnels
 
                         ' All deletions go into one transaction, which is committed when Execute
                         ' runs.
-                        Dim dbs As DBScript = Portal.CreateDBScript
+                        Using dbs As DBScript = Portal.CreateDBScript
                         dbs.AddBeginTransaction()
                         dbs.AddCommitAllTransactionsOnExecute()
                         For Each id As Int64 In ids
@@ -38,6 +38,7 @@ Namespace Personnels
                             dbs.AddDeleteItemUnchecked(id, CType(tg.InnerTable.GetValue(row, tg.BOIDColumn), Int64))
                         Next
                         dbs.Execute()
+                        End Using
                     End If
                     ' This is set whether or not the user confirmed the deletion.
                     e.Handled = True
