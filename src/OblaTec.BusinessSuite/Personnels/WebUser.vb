@@ -276,8 +276,9 @@ Namespace Personnels
 		Protected Sub UpdatePrincipal(dbs As DBScript)
 			If Me.PrincipalId = 0 Then Throw New InvalidOperationException("Principal requires a valid id in order to be updated")
 			dbs.AddSQL($"UPDATE tbw2AuthPrincipals SET AuthPrincipal_Active = {(If(Me.IsActive, "1", "0"))} WHERE AuthPrincipal_ID = {Me.PrincipalId}")
-			' Only an existing detail row is updated; none is inserted here.
+			' An existing detail row is updated; a missing one is inserted.
 			dbs.AddSQL($"UPDATE tbw2AuthUserDetails SET AuthUserDetail_Email = @1, AuthUserDetail_FirstName = @2, AuthUserDetail_LastName = @3, AuthUserDetail_Salutation = @4 WHERE AuthUserDetail_AuthPrincipal_ID = {Me.PrincipalId}", Me.Email, Me.FirstName, Me.LastName, Me.Salutation)
+			dbs.AddSQL("INSERT INTO tbw2AuthUserDetails (AuthUserDetail_AuthPrincipal_ID, AuthUserDetail_Email, AuthUserDetail_FirstName, AuthUserDetail_LastName, AuthUserDetail_Salutation) SELECT @5, @1, @2, @3, @4 WHERE NOT EXISTS (SELECT 1 FROM tbw2AuthUserDetails WHERE AuthUserDetail_AuthPrincipal_ID = @5)", Me.Email, Me.FirstName, Me.LastName, Me.Salutation, Me.PrincipalId)
 
 		End Sub
 
