@@ -47,7 +47,7 @@ Namespace Products
             MyBase.OnControlEvent(sender, e)
             If sender.Name = "TGAssemblingDocumentItems" Then
                 Dim grid As TreeGrid = CType(sender, TreeGrid)
-                If TypeOf e Is TreeGrid.RefreshingData AndAlso grid.InnerTable.RowCount > 0 Then
+                If TypeOf e Is TreeGrid.RefreshingData AndAlso CType(e, TreeGrid.RefreshingData).Table.RowCount > 0 Then
                     Dim innerTable As Table = CType(e, TreeGrid.RefreshingData).Table
                     For i As Integer = 0 To innerTable.RowCount - 1
                         Dim lineQuantity As Decimal = innerTable.GetValue(i, "AssemblingDocumentItem_Quantity")
