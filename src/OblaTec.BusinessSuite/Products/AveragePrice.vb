@@ -52,7 +52,7 @@ Namespace Products
             ''' Equal keys always give equal hashes, as the Dictionary needs.
             ''' </summary>
             Public Overrides Function GetHashCode() As Integer
-                Return CInt(Me.ProductId Xor Me.ProductVariantId)
+                Return (Me.ProductId Xor Me.ProductVariantId).GetHashCode()
             End Function
         End Class
 
@@ -429,7 +429,11 @@ Namespace Products
 						' Set before RefreshDataLocal so the refresh does not raise DataRefreshed
 						' and re-enter this method.
 						tg.IgnoreEvents = True
-						tg.RefreshDataLocal()
+						Try
+							tg.RefreshDataLocal()
+						Finally
+							tg.IgnoreEvents = False
+						End Try
 
 						If tg.Name = "TGProducts" Then
 							Me.Properties("Runtime_CalcSettingsStockProducts").Value = GetSettingsString(products)
@@ -746,6 +750,7 @@ Namespace Products
             sqlstring += " SUM(TotalAmount) / SUM(TotalQuantity)  AS AveragePrice"
             sqlstring += " FROM articleData"
             sqlstring += " GROUP BY SalesDocumentItem_Product_ID, SalesDocumentItem_ProductVariant_ID"
+            sqlstring += " HAVING SUM(TotalQuantity) <> 0"
 
             sqlstring = BW2Browser.Portal.CurrentInstance.Application.StartItem.ReplaceSQL(sqlstring, False, Nothing, False)
             tableProducts = BW2Browser.Portal.CurrentInstance.GetTableNoCacheUpdate(sqlstring)
