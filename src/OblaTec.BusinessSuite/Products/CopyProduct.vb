@@ -326,9 +326,16 @@ Namespace Products
 			UserSettings.SetValue("Runtime_ShowCopiedProduct", showProduct)
 			UserSettings.Write()
 
-			' The new code must be unused: any product with it stops the copy. Quotes are doubled
-			' for the SQL literal.
-			If GetTable("SELECT Product_ID, Product_BOID FROM terpProducts WHERE Product_Code='" & Replace(strItemCode, "'", "''") & "'").RowCount > 0 Then
+			' The new code must be unused: any product with it, or for article variants any variant
+			' of the same product with it, stops the copy. Quotes are doubled for the SQL literal.
+			Dim variantCodeUsed As Boolean = False
+			If theProductType = ProductType.ArticleVariant Then
+				Using dbs As Database.DBScript = Portal.CreateDBScript()
+					dbs.AddSelect("variants", "SELECT ProductVariant_ID FROM terpProductsVariants WHERE ProductVariant_Product_ID=(SELECT ProductVariant_Product_ID FROM terpProductsVariants WHERE ProductVariant_ID=@1) AND ProductVariant_Code=@2", CLng(Me.Properties("Runtime_Item_ID").Value), strItemCode)
+					variantCodeUsed = dbs.Execute().HasData("variants")
+				End Using
+			End If
+			If GetTable("SELECT Product_ID, Product_BOID FROM terpProducts WHERE Product_Code='" & Replace(strItemCode, "'", "''") & "'").RowCount > 0 OrElse variantCodeUsed Then
 				MsgBox("ProductNoExists")
 			Else
 				Dim lngItemID As Long = CLng(Me.Properties("Runtime_Item_ID").Value)
