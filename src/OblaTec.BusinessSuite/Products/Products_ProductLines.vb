@@ -240,6 +240,7 @@ Namespace Products
                 checkSql += " WHERE AttributeValueRange_Attribute_ID IN "
                 checkSql += "(SELECT AttributeValueRange_Attribute_ID FROM terpAttributesValuesRanges "
                 checkSql += " WHERE AttributeValueRange_Item_ID = " + ItemID.ToString() + ")"
+                checkSql += " AND AttributeValueRange_Item_ID <> " + ItemID.ToString()
 
                 Dim count As Integer = CInt(DeleteInfo.Portal.GetSQLValue(checkSql))
                 ' Throwing here stops the delete before the base-class handler runs.
