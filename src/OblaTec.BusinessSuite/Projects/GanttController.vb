@@ -172,10 +172,12 @@ Public MustInherit Class GanttController
         Catch ex As BW2SecurityException
             openItem.Cancel = True
             ShowSecurityException(ex)
+            If biObject IsNot Nothing AndAlso Not biObject.IsClosed Then biObject.Close()
 
         Catch ex As Exception
             openItem.Cancel = True
             ShowException(ex, "CalendarCouldNotOpenItem")
+            If biObject IsNot Nothing AndAlso Not biObject.IsClosed Then biObject.Close()
         End Try
     End Sub
 
@@ -195,10 +197,12 @@ Public MustInherit Class GanttController
         Catch ex As BW2SecurityException
             removeItem.Cancel = True
             ShowSecurityException(ex)
+            If biObject IsNot Nothing AndAlso Not biObject.IsClosed Then biObject.Close()
 
         Catch ex As Exception
             removeItem.Cancel = True
             ShowException(ex, "CalendarCouldNotDeleteItem")
+            If biObject IsNot Nothing AndAlso Not biObject.IsClosed Then biObject.Close()
         End Try
 
     End Sub
