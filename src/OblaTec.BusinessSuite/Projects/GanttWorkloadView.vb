@@ -297,12 +297,8 @@ Namespace Projects
                 startDate = New Date(Today.Year, Today.Month, 1)
                 endDate = startDate.AddMonths(1)
             Else
-                If endDate.TimeOfDay = TimeSpan.Zero Then
-                    endDate = endDate.AddDays(1)
-                End If
+                endDate = endDate.AddDays(1)    ' Include the last day.
             End If
-
-            endDate = endDate.AddDays(1)    ' Include the last day.
 
             If employeeIds.Count = 0 Then
                 ' Guarantees CreateTable gets at least one employee; CreateTable relies on this
