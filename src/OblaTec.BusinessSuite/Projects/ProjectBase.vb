@@ -517,7 +517,7 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 						If IsNumeric(dTmp) = True Then 'the text is numeric
 							Dim cr As Decimal = CDec(dTmp)
 							'only proceed if rate has changed
-							If cr <> CDec(Properties("Project_CurrencyRate").Value) OrElse currId <> projectCurrId Then
+							If cr <> CDec(Properties("Project_Input_CurrencyRate").Value) OrElse currId <> projectCurrId Then
 								' Rates are limited to 9 decimals, for example 1.23456789012
 								' becomes 1.23456789. The user is told when digits are dropped.
 								Dim truncatedCr As Decimal = Math.Round(cr, 9)
@@ -1205,11 +1205,11 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 				' Indexed in parallel with ObjectGUID. Both arrays must have the same length.
 				Dim ChildRestrictionWhere As String() = {"ProjectPersonnel_Project_ID=" & FromProjectID}
 
-				Dim Dbs As DBScript = Portal.CreateDBScript
+				Using Dbs As DBScript = Portal.CreateDBScript
 				Dbs.AddBeginTransaction()
 				Dbs.AddCommitAllTransactionsOnExecute()
 
-				Dim tempStream As New MemoryStream
+				Using tempStream As New MemoryStream
 				Dim bw As New BinaryWriter(tempStream)
 
 				Dim ibti As New Portal.ItemTranslatorInfo
@@ -1262,6 +1262,8 @@ AND SalesDocument_Offer_BudgetRelevant = 1",
 				bw.Close()
 
 				Dbs.Execute()
+				End Using
+				End Using
 
 			Catch ex As Exception
 				Portal.Trace.Log(ex, Portal)
