@@ -137,7 +137,7 @@ Namespace Projects.Tasks
                     ElseIf sender.Name = "ProjectTaskGap_EndDate" Then
                         ' A new end keeps the start and recomputes the hours, e.g. 09:00 to 11:30
                         ' gives 2.5.
-                        If Not Me.Properties("ProjectTaskGap_StartDate").IsEmpty Then Me.Properties("ProjectTaskGap_Hours").Value = CType(Me.Properties("ProjectTaskGap_EndDate").Value, Date).Subtract(CType(Me.Properties("ProjectTaskGap_StartDate").Value, Date)).TotalHours
+                        If Not Me.Properties("ProjectTaskGap_StartDate").IsEmpty AndAlso Not Me.Properties("ProjectTaskGap_EndDate").IsEmpty Then Me.Properties("ProjectTaskGap_Hours").Value = CType(Me.Properties("ProjectTaskGap_EndDate").Value, Date).Subtract(CType(Me.Properties("ProjectTaskGap_StartDate").Value, Date)).TotalHours
                     ElseIf sender.Name = "ProjectTaskGap_Hours" Then
                         If Not Me.Properties("ProjectTaskGap_StartDate").IsEmpty Then
                             Me.Properties("ProjectTaskGap_EndDate").Value = CType(Me.Properties("ProjectTaskGap_StartDate").Value, Date).AddHours(CType(sender.Value, Decimal))
