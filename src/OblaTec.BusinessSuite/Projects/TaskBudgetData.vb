@@ -20,6 +20,8 @@ Namespace Projects
         Protected m_Portal As Portal
         Protected m_EarliestNextLoadTicks As Int64
         Private m_TaskScheduler As TaskScheduler
+        Private m_EmployeeBudgetsChanged As Boolean
+        Private m_ServicesChanged As Boolean
 
         Public ReadOnly Property AreEmployeeBudgetsLoaded As Boolean
             Get
@@ -90,12 +92,22 @@ Namespace Projects
         Public Overridable Sub LoadAsync()
             Dim changeTicks = m_EarliestNextLoadTicks
             If changeTicks < System.DateTime.Now.Ticks AndAlso changeTicks = Interlocked.CompareExchange(m_EarliestNextLoadTicks, DateTime.MaxValue.Ticks, changeTicks) Then
-                Task.Factory.StartNew(Sub() LoadBudgetData()).ContinueWith(Sub()
-                                                                               RaiseBudgetLoadedEvent()
-                                                                               ' The event is raised before the gate reopens. A
+                Task.Factory.StartNew(Sub() LoadBudgetData()).ContinueWith(Sub(t As Task)
+                                                                               If t.Exception Is Nothing Then
+                                                                                   RaiseBudgetLoadedEvent()
+                                                                               Else
+                                                                                   m_Portal.Trace.Log(t.Exception, Me)
+                                                                               End If
+                                                                               ' The event is raised only after a successful load, before the gate reopens. A
                                                                                ' continuation without options also runs when
-                                                                               ' LoadBudgetData fails.
-                                                                               Interlocked.Exchange(m_EarliestNextLoadTicks, DateTime.Now.AddMilliseconds(500).Ticks)
+                                                                               ' LoadBudgetData fails. A part changed during a
+                                                                               ' successful load is loaded again at once.
+                                                                               If t.Exception Is Nothing AndAlso ((m_EmployeeBudgetsChanged AndAlso m_EmployeeBudgetsState = BudgetValueLoadState.NotLoaded) OrElse (m_ServicesChanged AndAlso m_ServicesState = BudgetValueLoadState.NotLoaded)) Then
+                                                                                   Interlocked.Exchange(m_EarliestNextLoadTicks, 0)
+                                                                                   LoadAsync()
+                                                                               Else
+                                                                                   Interlocked.Exchange(m_EarliestNextLoadTicks, DateTime.Now.AddMilliseconds(500).Ticks)
+                                                                               End If
                                                                            End Sub, m_TaskScheduler)
             End If
         End Sub
@@ -126,6 +138,7 @@ Namespace Projects
                 Dim sql As String = m_Portal.TextElements.SQLReplacement("SQLTemplate.TaskBudget.SelectEmployeeBudgetsWithOverruns")
                 sql = sql.Replace("[{Item_ID}]", m_TaskId.ToString)
                 sql = m_Portal.Application.StartItem.ReplaceSQL(sql, False, Nothing, False)
+                m_EmployeeBudgetsChanged = False
                 dbs.AddSelect("employeebudget_" & m_TaskId, sql)
             End If
 
@@ -133,6 +146,7 @@ Namespace Projects
                 Dim sqlServices As String = m_Portal.TextElements.SQLReplacement("SQLTemplate.TaskBudget.SelectServices")
                 sqlServices = sqlServices.Replace("[{Item_ID}]", m_TaskId.ToString)
                 sqlServices = m_Portal.Application.StartItem.ReplaceSQL(sqlServices, False, Nothing, False)
+                m_ServicesChanged = False
                 dbs.AddSelect("services_" & m_TaskId, sqlServices)
             End If
 
@@ -146,7 +160,9 @@ Namespace Projects
                 m_EmployeeBudgetEffectiveHours = CType(table.GetValue(0, "ProjectTaskPersonnel_Budget_Hours"), Decimal)
                 m_EmployeeBudgetOverrunEffectiveHours = CType(table.GetValue(0, "EmployeeBudgetOverrun"), Decimal)
                 m_EmployeeBudgetOverrunEffectiveHoursCount = CType(table.GetValue(0, "EmployeeBudgetOverrunCount"), Integer)
-                m_EmployeeBudgetsState = BudgetValueLoadState.Loaded
+                If Not m_EmployeeBudgetsChanged Then
+                    m_EmployeeBudgetsState = BudgetValueLoadState.Loaded
+                End If
             End If
 
             table = rs.GetTable("services_" & m_TaskId)
@@ -154,7 +170,9 @@ Namespace Projects
                 m_ServiceEffectiveHours = CType(table.GetValue(0, "Service_Quantity"), Decimal)
                 m_ServiceAccountedHours = CType(table.GetValue(0, "Service_Accounted_Quantity"), Decimal)
                 m_ServiceClearableHours = CType(table.GetValue(0, "Service_Clearable_Quantity"), Decimal)
-                m_ServicesState = BudgetValueLoadState.Loaded
+                If Not m_ServicesChanged Then
+                    m_ServicesState = BudgetValueLoadState.Loaded
+                End If
             End If
         End Sub
 
@@ -215,11 +233,16 @@ Namespace Projects
                     If m_EmployeeBudgetsState = BudgetValueLoadState.Loaded Then
                         m_EmployeeBudgetsState = BudgetValueLoadState.NotLoaded
                         LoadAsync()
+                    ElseIf m_EmployeeBudgetsState = BudgetValueLoadState.NotLoaded Then
+                        ' A running load keeps this part NotLoaded so the next load asks again.
+                        m_EmployeeBudgetsChanged = True
                     End If
                 Case ServiceBOGuid
                     If m_ServicesState = BudgetValueLoadState.Loaded Then
                         m_ServicesState = BudgetValueLoadState.NotLoaded
                         LoadAsync()
+                    ElseIf m_ServicesState = BudgetValueLoadState.NotLoaded Then
+                        m_ServicesChanged = True
                     End If
             End Select
         End Sub
