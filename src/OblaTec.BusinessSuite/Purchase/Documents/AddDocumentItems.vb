@@ -32,7 +32,7 @@ Public Class AddDocumentItems
         Source_Table = GetTable("SELECT * FROM terpPurchaseDocumentsItems WHERE PurchaseDocumentItem_ID IN (" & strIDs & ")")
 
         If Source_Table.RowCount > 0 Then
-            Dim DestinationDBS As Database.DBScript = Portal.CreateDBScript
+            Using DestinationDBS As Database.DBScript = Portal.CreateDBScript
             DestinationDBS.AddBeginTransaction()
             DestinationDBS.AddCommitAllTransactionsOnExecute()
             Dim GUID As String = ""
@@ -49,11 +49,13 @@ Public Class AddDocumentItems
                 DestinationDBS.AddSQL("UPDATE terpPurchaseDocumentsItems SET PurchaseDocumentItem_NodeOrder=PurchaseDocumentItem_Number WHERE PurchaseDocumentItem_ID=" & ResolveID.GetResolverString(DestinationDBS, Item.GUID))
             Next
             Try
-                ' A failed Execute is only logged.
+                ' A failed Execute is logged and raised again.
                 DestinationDBS.Execute()
             Catch ex As Exception
                 Me.Portal.Trace.Log(ex, Me)
+                Throw
             End Try
+            End Using
 
             ' When exactly one line was added, it is opened for editing.
             If Source_Table.RowCount = 1 Then
