@@ -73,11 +73,12 @@ Namespace Purchase.Documents
 
 
                 Try
-                    ' An error here is logged and not rethrown.
+                    ' An error here is logged and rethrown.
                     dbs.Execute()
 
                 Catch ex As Exception
                     Portal.Trace.Log(ex, Me)
+                    Throw
                 End Try
 
             End Using
