@@ -487,11 +487,11 @@ Namespace Purchase
 
 					' The document total is the rounded value; any rounding difference goes to the
 					' log rather than blocking the import.
-					Dim roundedAmount = currencyCalculator.RoundAccountingAmount(m_Data.Amount, m_currencyId)
+					Dim roundedAmount = currencyCalculator.RoundAccountingAmount(Math.Abs(m_Data.Amount), m_currencyId)
 					' zero amount or, if non-zero, message about de-rounding within currency precision
 					If roundedAmount.Difference <> 0 Then
 						Dim m = New LocalizableMessage("ZugferdImportTotalAmount", "Document total amount [{totalAmount:f4}] has been rounded to [{totalAmountRounded:f2}] with [{totalAmountDifference:f4}] difference.")
-						m.SetDecimal("totalAmount", m_Data.Amount)
+						m.SetDecimal("totalAmount", Math.Abs(m_Data.Amount))
 						m.SetDecimal("totalAmountRounded", roundedAmount.Value)
 						m.SetDecimal("totalAmountDifference", roundedAmount.Difference)
 						importLog.Add(m)
