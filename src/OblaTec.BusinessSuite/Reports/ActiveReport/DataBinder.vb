@@ -83,13 +83,19 @@ Namespace Reports.ActiveReport
             m_SelectedIDs2 = SetIDsString(m_RE.DefaultIDs2)
             m_SelectedIDs3 = SetIDsString(m_RE.DefaultIDs3)
 
+            For i As Integer = 0 To RE.Templates.Count - 1
+                Dim Template As ReportEngine.ReportTemplateInfo = CType(RE.Templates(i), ReportEngine.ReportTemplateInfo)
+                Template.SQL = Template.SQLDefault
+                RE.Templates(i) = Template
+            Next
+
             Call ReplaceIDs(m_RE.PreviewIDs)
 
             m_SQLMaster = ReplaceSQL(m_SQLMaster)
             m_SQLDetail = ReplaceSQL(m_SQLDetail, Me.ReportEngine.SelectedSubReportFilters, True)
             For i As Integer = 0 To RE.Templates.Count - 1
                 Dim Template As ReportEngine.ReportTemplateInfo = CType(RE.Templates(i), ReportEngine.ReportTemplateInfo)
-                Template.SQL = ReplaceSQL(Template.SQLDefault)
+                Template.SQL = ReplaceSQL(Template.SQL)
                 RE.Templates(i) = Template
             Next
 
@@ -729,7 +735,7 @@ Namespace Reports.ActiveReport
                                 arRestrictions.Add("( " & Filter.SQLRestriction & ")")
                             Else
                                 If Filter.RestrictAlways Then
-                                    arRestrictions.Add("( NOT " & Filter.SQLRestriction & ")")
+                                    arRestrictions.Add("( NOT (" & Filter.SQLRestriction & "))")
                                 End If
                             End If
                         End If
