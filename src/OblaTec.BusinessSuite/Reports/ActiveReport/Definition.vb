@@ -48,8 +48,8 @@ Namespace Reports.ActiveReport
 					Tag.InsertAfter(InsertTag, CType(Tags("groupheader16"), XmlNode))
 				ElseIf ((Level = 2) AndAlso Tags.ContainsKey("pagefooter")) Then
 					Tag.InsertAfter(InsertTag, CType(Tags("pagefooter"), XmlNode))
-				ElseIf ((Level = 1) AndAlso Tags.ContainsKey("reportfooter")) Then
-					Tag.InsertAfter(InsertTag, CType(Tags("reportfooter"), XmlNode))
+				ElseIf ((Level = 1) AndAlso Tags.ContainsKey("reportheader")) Then
+					Tag.InsertAfter(InsertTag, CType(Tags("reportheader"), XmlNode))
 				Else
 					Tag.InsertBefore(InsertTag, Tag.FirstChild)
 				End If
