@@ -252,6 +252,10 @@ Namespace Reports.ActiveReport.Designer
 					' rather than to an empty string.
 					Case "Caption" : m_Control.Text = CStr(sender.Value)
 
+					Case "Code128DPI" : m_Control.Code128.Dpi = CInt(sender.Value)
+					Case "Code128BarAdjust" : m_Control.Code128.BarAdjust = CInt(sender.Value)
+					Case "Code128ModuleSize" : m_Control.Code128.ModuleSize = CInt(sender.Value)
+
 					Case "Code49Grouping" : m_Control.Code49.Grouping = CBool(sender.Value)
 					' If the value is Nothing, CInt yields 0, so a cleared nullable integer is
 					' written as 0. The same applies to the other CInt and CDec conversions below.
@@ -268,6 +272,8 @@ Namespace Reports.ActiveReport.Designer
 					Case "QRCodeVersion" : m_Control.QRCode.Version = CInt(sender.Value)
 					Case "QRCodeMask" : m_Control.QRCode.Mask = CType(sender.Value, QRCodeMask)
 					Case "QRCodeErrorLevel" : m_Control.QRCode.ErrorLevel = CType(sender.Value, QRCodeErrorLevel)
+
+					Case "RSSExpandedStackedRowCount" : m_Control.RssExpandedStacked.RowCount = CInt(sender.Value)
 
 				End Select
 				MyBase.OnPropertyChanged(sender, OldValue)
