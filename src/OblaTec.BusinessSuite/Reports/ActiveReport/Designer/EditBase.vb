@@ -226,7 +226,7 @@ Namespace Reports.ActiveReport.Designer
         End Function
 
         Protected Overrides Sub OnVisibleChanged(NewVisible As Boolean)
-            MyBase.OnVisibleChanged(False)
+            MyBase.OnVisibleChanged(NewVisible)
         End Sub
 
         '----------------------------------------Main
