@@ -210,6 +210,8 @@ Namespace Reports.ActiveReport.Designer
             End If
         End Select
 
+        ResetStandardPositioning()
+
       Finally
         m_IgnorePropertyChange = False
       End Try
@@ -241,15 +243,13 @@ Namespace Reports.ActiveReport.Designer
               Properties("Size.Width").ManagedValue = Nothing
               Properties("Size.Height").ManagedValue = Nothing
             Else
-              ' A line that is now vertical takes its LineWeight from the current Size.Width; a
-              ' horizontal one takes it from Size.Height.
+              ' A line that is now vertical or horizontal keeps its LineWeight, which its cross
+              ' Size then shows.
               If _X1 = _X2 Then
-                m_Control.LineWeight = AssertInch(CSng(Properties("Size.Width").Value))
-                Properties("LineWeight").ManagedValue = CDec(Properties("Size.Width").Value)
+                Properties("Size.Width").ManagedValue = CDec(Properties("LineWeight").Value)
                 Properties("Size.Height").ManagedValue = _Y2 - _Y1
               ElseIf _Y1 = _Y2 Then
-                m_Control.LineWeight = AssertInch(CSng(Properties("Size.Height").Value))
-                Properties("LineWeight").ManagedValue = CDec(Properties("Size.Height").Value)
+                Properties("Size.Height").ManagedValue = CDec(Properties("LineWeight").Value)
                 Properties("Size.Width").ManagedValue = _X2 - _X1
               End If
             End If
@@ -266,6 +266,7 @@ Namespace Reports.ActiveReport.Designer
               m_Control.LineWeight = _Width
             ElseIf _Y1 = _Y2 Then
               m_Control.X2 = _Width + AssertInch(CSng(_X1))
+              Properties("X2").ManagedValue = _X1 + CDec(Prop.Value)
             End If
 
           Case "Size.Height"
@@ -274,6 +275,7 @@ Namespace Reports.ActiveReport.Designer
             ' is the weight.
             If _X1 = _X2 Then
               m_Control.Y2 = _Height + AssertInch(CSng(_Y1))
+              Properties("Y2").ManagedValue = _Y1 + CDec(Prop.Value)
             ElseIf _Y1 = _Y2 Then
               Properties("LineWeight").ManagedValue = CDec(Prop.Value)
               m_Control.LineWeight = _Height
