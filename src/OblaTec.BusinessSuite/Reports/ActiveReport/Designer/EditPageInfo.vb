@@ -274,9 +274,9 @@ Namespace Reports.ActiveReport.Designer
     Private Sub SetTagStructure(ByVal Info As TagInfo)
       Dim S As String = ""
 
-      S &= Info.TextPrefix & ";"
-      S &= Info.TextPostfix & ";"
-      S &= Info.TextBetween & ";"
+      S &= Replace(Info.TextPrefix, ";", "") & ";"
+      S &= Replace(Info.TextPostfix, ";", "") & ";"
+      S &= Replace(Info.TextBetween, ";", "") & ";"
       ' CInt(True) is -1, so the defaults serialize as "Page;;PageXOfY;-1;-1;;;".
       S &= CInt(Info.ShowPageNumber) & ";"
       S &= CInt(Info.ShowPageCount) & ";"
