@@ -269,7 +269,7 @@ Namespace Reports.ActiveReport.Designer
             Properties("DistinctField").ReadOnly = False
 
             Select Case m_Control.SummaryFunc
-                Case SummaryFunc.DAvg, SummaryFunc.DCount, SummaryFunc.DVar, SummaryFunc.DVarP, SummaryFunc.DStdDev, SummaryFunc.DStdDevP
+                Case SummaryFunc.DSum, SummaryFunc.DAvg, SummaryFunc.DCount, SummaryFunc.DVar, SummaryFunc.DVarP, SummaryFunc.DStdDev, SummaryFunc.DStdDevP
                     Properties("DistinctField").ManagedValue = m_Control.DistinctField
                 Case Else
                     m_Control.DistinctField = ""
