@@ -45,7 +45,7 @@ Namespace Reports.ActiveReport.Reports.Activities
             SQLDetail = "SELECT terpActivities.*, terpActivities2.*, 1 AS Dimension_CustomBit01 FROM terpActivities " &
                         " INNER JOIN terpActivities2 ON Activity_ID=Activity2_ID " &
                         " WHERE Activity_CreatedAsParticipant=0 " &
-                        " AND Activity_Status_Dimension_ID IN ([{GetDimensionIds(activitystatusactive)}})" & strActivityFilter &
+                        " AND Activity_Status_Dimension_ID IN ([{GetDimensionIds(activitystatusactive)}])" & strActivityFilter &
                         " AND Activity_AssignedTo_Personnel_ID=" & CurrentPersonnelID &
                         " ORDER BY Activity_DateStart, Activity_Subject"
         End Sub
