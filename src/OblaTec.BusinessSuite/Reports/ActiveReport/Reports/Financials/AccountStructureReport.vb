@@ -90,8 +90,11 @@ Public Class AccountStructureReport
                     If c.Visible Then
                         If cTopMostAnchor IsNot Nothing AndAlso lcCurrentAnchor IsNot Nothing Then
                             c.Top = c.Top + liMoveTwips
-                            CType(c.InnerControl, GrapeCity.ActiveReports.SectionReportModel.TextBox).VerticalAlignment = GrapeCity.ActiveReports.Drawing.VerticalTextAlignment.Middle
-                            If Len(liCurrentLevel) = 1 Then
+                            Dim loTextBox As GrapeCity.ActiveReports.SectionReportModel.TextBox = TryCast(c.InnerControl, GrapeCity.ActiveReports.SectionReportModel.TextBox)
+                            If loTextBox IsNot Nothing Then
+                                loTextBox.VerticalAlignment = GrapeCity.ActiveReports.Drawing.VerticalTextAlignment.Middle
+                            End If
+                            If Len(CStr(liCurrentLevel)) = 1 Then
                                 If liRecordCounter > 1 Then
                                     c.CanShrink = False
                                 Else
