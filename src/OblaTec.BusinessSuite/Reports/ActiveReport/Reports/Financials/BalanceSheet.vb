@@ -45,7 +45,7 @@ Namespace Reports.ActiveReport.Reports.Financials
             SQLMaster = Replace(SQLMaster, "[{ReportDateFrom}]", BusinessProperty.GetTimeStamp(m_DateFrom.Date, DateFormat.ShortDate), 1, -1, CompareMethod.Text)
             SQLMaster = Replace(SQLMaster, "[{ReportDateUntil}]", BusinessProperty.GetTimeStamp(m_DateUntil.Date, DateFormat.ShortDate), 1, -1, CompareMethod.Text)
             SQLMaster = Replace(SQLMaster, "[{ReportCompanyID}]", CStr(m_AccountCompanyID), 1, -1, CompareMethod.Text)
-            SQLMaster = Replace(SQLMaster, "[{ReportAdditionalTitle}]", m_AdditionalTitle, 1, -1, CompareMethod.Text)
+            SQLMaster = Replace(SQLMaster, "[{ReportAdditionalTitle}]", Replace(m_AdditionalTitle, "'", "''"), 1, -1, CompareMethod.Text)
         End Sub
 
         Protected Overrides Sub OnAfterGetData()
