@@ -136,7 +136,7 @@ Public Class DataVatDeclarationSummary
         TableDetail.SetValue(rowIndex, "Caption", line.Caption)
         TableDetail.SetValue(rowIndex, "AmountBaseCC", line.AmountBaseCC)
         TableDetail.SetValue(rowIndex, "AmountTaxCC", line.AmountTaxCC)
-        TableDetail.SetValue(rowIndex, "Level1AmountTaxCC", line.Level2AmountTaxCC)
+        TableDetail.SetValue(rowIndex, "Level2AmountTaxCC", line.Level2AmountTaxCC)
         TableDetail.SetValue(rowIndex, "NodeOrder", line.NodeOrder)
     End Sub
 
