@@ -69,11 +69,11 @@ Namespace Reports.ActiveReport.Reports.Financials
                 ' The interval reads as the start date, then the R_To caption and the end date,
                 ' both in short date format.
                 Dim sInterval As String = ""
-                Dim valueFrom As Object = m_DateFrom
+                Dim valueFrom As Object = If(m_DateFrom = Date.MinValue, Nothing, CObj(m_DateFrom))
                 If valueFrom IsNot Nothing Then
                     sInterval &= Format(valueFrom, "Short Date")
                 End If
-                Dim valueUntil As Object = m_DateUntil
+                Dim valueUntil As Object = If(m_DateUntil = Date.MinValue, Nothing, CObj(m_DateUntil))
                 If valueUntil IsNot Nothing Then
                     If sInterval <> "" Then sInterval &= " "
                     sInterval &= Me.ReportEngine.GetCaptionByKey("R_To") & " " & Format(valueUntil, "Short Date")
