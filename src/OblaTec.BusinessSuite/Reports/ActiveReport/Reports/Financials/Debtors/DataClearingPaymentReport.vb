@@ -60,7 +60,7 @@ Namespace Reports.ActiveReport.Reports.Financials.Debtors
 
                     Dim InvoiceNumbers As String = ""
                     'Easy way. Only one invoice.
-                    If tbDebtorInvoices.RowCount = 1 Then
+                    If tbDebtorInvoices.RowCount = 1 AndAlso String.Equals(CType(tbDebtorInvoices.GetValue(0, "SalesDocument_DebtorRelationGuid"), String), CType(TableDetail.GetValue(j, "SalesDocument_DebtorRelationGuid"), String), StringComparison.OrdinalIgnoreCase) Then
                         InvoiceNumbers = CType(tbDebtorInvoices.GetValue(0, "SalesDocument_Number"), String)
                     Else    'Difficult way. Multiple SalesDocuments setted.
                         Try
