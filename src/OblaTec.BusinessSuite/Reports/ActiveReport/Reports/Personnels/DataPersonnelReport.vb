@@ -104,10 +104,10 @@ Public Class DataPersonnelReport
         '+ populate this new row with the plan hours 
         '+ populate the difference with the plan hours
         'Need to add the len of the table with the time pool hours
-        Dim tsCurrent As DateTime = ReportDateFrom
+        Dim tsCurrent As DateTime = New DateTime(ReportDateFrom.Year, ReportDateFrom.Month, 1)
         Dim keyCurrent As String
-        ' The loop steps one month at a time from ReportDateFrom itself, and it always runs at
-        ' least once.
+        ' The loop steps one month at a time from the first day of ReportDateFrom's month, and it
+        ' always runs at least once.
         Do
             keyCurrent = tsCurrent.Year & Format(tsCurrent.Month, "00")
             Dim ret As Integer = TableDetail.GetRowIndex(keyCurrent, "Service_Date_YearMonth")
