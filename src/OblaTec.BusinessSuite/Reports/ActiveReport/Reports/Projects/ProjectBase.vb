@@ -217,9 +217,9 @@ Namespace Reports.ActiveReport.Reports.Projects
 			Dim SQL As String = "SELECT ProjectAccount_ContactName, Account_FirstName, Account_LastName, AccountContact_FirstName, AccountContact_LastName "
 			SQL &= "FROM terpProjectsAccounts "
 			SQL &= "INNER JOIN terpAccounts ON Account_ID = ProjectAccount_Account_ID "
-			' Both joins are inner joins, so a partner row appears only if its account and its
-			' contact both exist.
-			SQL &= "INNER JOIN terpAccountsContacts ON AccountContact_ID = ProjectAccount_AccountContact_ID "
+			' The account join is an inner join, so a partner row appears only if its account
+			' exists. The contact join is a left join, so a row without a linked contact still appears.
+			SQL &= "LEFT JOIN terpAccountsContacts ON AccountContact_ID = ProjectAccount_AccountContact_ID "
 			SQL &= "WHERE ProjectAccount_Project_ID = " & Item.ID
 			SQL &= " ORDER BY Account_FirstName, Account_LastName, ProjectAccount_ContactName "
 			Dim Table As Table = Item.Portal.GetTable(SQL)
