@@ -67,16 +67,23 @@ Namespace Reports.ActiveReport.Reports.Projects
 		End Sub
 
 		''' <summary>
-		''' Any Height of 0 or more collapses the control to zero height. The default of -1 leaves
-		''' the height unchanged.
+		''' Any Height of 0 or more collapses the control to zero height. The default of -1 gives
+		''' the control back the height it had before it was first collapsed.
 		''' </summary>
 		Private Sub AddGroupRowInner(s As ReportBase.ARSections.ARSection, TextBoxName As String, Text As String, Optional Height As Single = -1)
 			Dim C As ReportBase.ARControls.ARControl = s.Controls()(TextBoxName)
+			If Not SavedHeights.ContainsKey(C.InnerControl) Then SavedHeights(C.InnerControl) = C.Height
 			C.Value = Text
 			If Height >= 0 Then
 				C.Height = 0F
+			Else
+				C.Height = SavedHeights(C.InnerControl)
 			End If
 		End Sub
+
+		Private ReadOnly SavedHeights As New Dictionary(Of Object, Single)
+		Private ReadOnly SavedWidths As New Dictionary(Of Object, Single)
+		Private ReadOnly SavedLefts As New Dictionary(Of Object, Single)
 
 		Protected Overridable Sub AddGroupRow(s As ReportBase.ARSections.ARSection, Level As String)
 
@@ -85,6 +92,7 @@ Namespace Reports.ActiveReport.Reports.Projects
 				' The values are read from the row before TableDetailRowIndex. A missing table or
 				' an out-of-range row blanks the section.
 				Dim Row As Integer = TableDetailRowIndex - 1
+				If Not SavedHeights.ContainsKey(s.InnerSection) Then SavedHeights(s.InnerSection) = s.Height
 				If Not Table Is Nothing AndAlso Row >= 0 AndAlso Row < Table.RowCount Then
 					Dim WBSCode As String = CStr(Table.GetValue(Row, "GH" & Level & "Code"))
 					' An empty code means this level is not used on the row. The section shrinks
@@ -97,12 +105,17 @@ Namespace Reports.ActiveReport.Reports.Projects
 						AddGroupRowInner(s, "TaskDateSpan" & Level, "", 0)
 						s.Height = 0F
 					Else
+						s.Height = SavedHeights(s.InnerSection)
 						' Type 0 is a task and type 1 is an activity, as written by
 						' ProjectInformationDataBinder.
 						Select Case CInt(Table.GetValue(Row, "GH" & Level & "Type"))
 
 							Case 0
 								' Task -> Point at the end of the WBSCode
+								Dim CodeControl As ReportBase.ARControls.ARControl = s.Controls()("TaskCode" & Level)
+								Dim NameControl As ReportBase.ARControls.ARControl = s.Controls()("TaskName" & Level)
+								If SavedWidths.ContainsKey(CodeControl.InnerControl) Then CodeControl.Width = SavedWidths(CodeControl.InnerControl)
+								If SavedLefts.ContainsKey(NameControl.InnerControl) Then NameControl.Left = SavedLefts(NameControl.InnerControl)
 								AddGroupRowInner(s, "TaskCode" & Level, WBSCode & ".")
 
 							Case 1
@@ -111,6 +124,9 @@ Namespace Reports.ActiveReport.Reports.Projects
 								Dim Control As ReportBase.ARControls.ARControl = s.Controls()("TaskCode" & Level)
 								' Activity rows hide the code column and move the name into its
 								' place.
+								Dim TaskNameControl As ReportBase.ARControls.ARControl = s.Controls()("TaskName" & Level)
+								If Not SavedWidths.ContainsKey(Control.InnerControl) Then SavedWidths(Control.InnerControl) = Control.Width
+								If Not SavedLefts.ContainsKey(TaskNameControl.InnerControl) Then SavedLefts(TaskNameControl.InnerControl) = TaskNameControl.Left
 								Control.Width = 0
 								s.Controls()("TaskName" & Level).Left = Control.Left
 
