@@ -25,8 +25,8 @@ Namespace Reports.ActiveReport.Reports.Projects
 			Dim ActivitiesTable As Table = GetProjectTasksLowestLevelActivitiesTable(TasksTable)
 
 			Dim t As New Table()
-			' Only levels 1 to 4 get columns. Activities take the level below their task.
-			For l As Integer = 1 To 4
+			' Levels 1 to 4 hold tasks and level 5 holds activities of level-4 tasks. Activities take the level below their task.
+			For l As Integer = 1 To 5
 				t.Columns.Add("GH" & l & "Code", BW2Global.DataTypeEnum.tString)
 				t.Columns.Add("GH" & l & "Name", BW2Global.DataTypeEnum.tString)
 				t.Columns.Add("GH" & l & "Person", BW2Global.DataTypeEnum.tString)
