@@ -45,7 +45,6 @@ Public Class ProjectListSubreport
 
             '//Set Data
 
-            tsStart = DateTime.Now
             Dim dicVal, dicField As DictionaryEntry
             If IsDataItemAuthorized Then
                 ' Both branches call the before and after hooks for each field, so those hooks run
