@@ -28,17 +28,15 @@ Namespace Reports.ActiveReport.Reports.Projects
 					Dim SubTotalFooterSection As ReportBase.ARSections.ARSection = Section
 					Dim CurrencyControl As ReportBase.ARControls.ARControl = SubTotalFooterSection.Controls()("Currency")
 					Dim BaseCurrencyControl As ReportBase.ARControls.ARControl = SubTotalFooterSection.Controls()("BC_Currency")
-					' The currencies are compared as text. BC_ controls are only ever made visible
-					' here, so the layout's default visibility decides what prints when the
-					' currencies are equal.
-					If CStr(CurrencyControl.Value) <> CStr(BaseCurrencyControl.Value) Then
-						For i As Integer = 0 To SubTotalFooterSection.Controls().Count() - 1
-							Dim SubTotalFooterControl As ReportBase.ARControls.ARControl = SubTotalFooterSection.Controls()(i)
-							If SubTotalFooterControl.Name.StartsWith("BC_") Then
-								SubTotalFooterControl.Visible = True
-							End If
-						Next
-					End If
+					' The currencies are compared as text. BC_ controls are shown when the
+					' currencies differ and hidden when they are equal.
+					Dim ShowBaseCurrency As Boolean = CStr(CurrencyControl.Value) <> CStr(BaseCurrencyControl.Value)
+					For i As Integer = 0 To SubTotalFooterSection.Controls().Count() - 1
+						Dim SubTotalFooterControl As ReportBase.ARControls.ARControl = SubTotalFooterSection.Controls()(i)
+						If SubTotalFooterControl.Name.StartsWith("BC_") Then
+							SubTotalFooterControl.Visible = ShowBaseCurrency
+						End If
+					Next
 			End Select
 
 		End Sub
