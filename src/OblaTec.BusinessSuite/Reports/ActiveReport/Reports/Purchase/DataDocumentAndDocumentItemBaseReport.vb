@@ -216,26 +216,29 @@ Public Class DataDocumentAndDocumentItemBaseReport
 
                     Dim sCaptionPercent As String = sCaptionTax & " "
 
-                    sLinesCode = CStr(oTaxTable.GetValue(iRow, "Taxcode_Code"))
+                    sLinesCode = sLinesCode & CStr(oTaxTable.GetValue(iRow, "Taxcode_Code"))
                     ' Example: 21 becomes "21.0"; amounts use "#,##0.00", so 1234.5 becomes
                     ' "1,234.50" with the current culture's separators.
-                    sLinesPercent = Format(oPercent, "0.0")
-                    sLinesAmountInTotal = Format(CDec(oTaxTable.GetValue(iRow, "Amount")) + CDec(oTaxTable.GetValue(iRow, "AmountTax")), "#,##0.00")
-                    sLinesAmount = Format(CDec(oTaxTable.GetValue(iRow, "Amount")), "#,##0.00")
+                    Dim sPercent As String = Format(oPercent, "0.0")
+                    sLinesPercent = sLinesPercent & sPercent
+                    Dim sAmountInTotal As String = Format(CDec(oTaxTable.GetValue(iRow, "Amount")) + CDec(oTaxTable.GetValue(iRow, "AmountTax")), "#,##0.00")
+                    sLinesAmountInTotal = sLinesAmountInTotal & sAmountInTotal
+                    Dim sAmount As String = Format(CDec(oTaxTable.GetValue(iRow, "Amount")), "#,##0.00")
+                    sLinesAmount = sLinesAmount & sAmount
                     sLinesAmountTax = Format(CDec(oTaxTable.GetValue(iRow, "AmountTax")), "#,##0.00")
                     Dim sCaption As String = CStr(oTaxTable.GetValue(iRow, "TaxCaption"))
                     Dim bTaxIsInclusive As Boolean = CBool(oTaxTable.GetValue(iRow, "TaxIsInclusive"))
 
-                    sCaptionPercent = sCaptionPercent & sLinesPercent & " % "
+                    sCaptionPercent = sCaptionPercent & sPercent & " % "
 
                     ' Inclusive tax shows the gross amount in the caption and the tax in
                     ' parentheses; exclusive tax shows the net amount and the tax as is.
                     If bTaxIsInclusive Then
-                        sLinesAmountCaptions = sLinesAmountCaptions & sCaptionPercent & sCaptionInclusive & " (" & sLinesAmountInTotal & ")"
+                        sLinesAmountCaptions = sLinesAmountCaptions & sCaptionPercent & sCaptionInclusive & " (" & sAmountInTotal & ")"
                         sLinesAmountTax = "(" & sLinesAmountTax & ")"
                         sLinesAmountTaxes = sLinesAmountTaxes & sLinesAmountTax
                     Else
-                        sLinesAmountCaptions = sLinesAmountCaptions & sCaptionPercent & sCaptionExclusive & " (" & sLinesAmount & ")"
+                        sLinesAmountCaptions = sLinesAmountCaptions & sCaptionPercent & sCaptionExclusive & " (" & sAmount & ")"
                         sLinesAmountTaxes = sLinesAmountTaxes & sLinesAmountTax
                     End If
 
