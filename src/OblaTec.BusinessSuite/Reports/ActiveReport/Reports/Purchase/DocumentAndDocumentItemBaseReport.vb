@@ -130,11 +130,11 @@ Namespace Reports.ActiveReport.Reports.Purchase
                         'no suppression necessary
                     End If
 
+                    Dim oDescriptionFirstLine As ReportBase.ARControls.ARControl = Nothing
+                    Dim bShowPrepareSuppress As Boolean = False
+
                     For iControl2 = 0 To Section.Controls.Count - 1
                         Dim oControl As ReportBase.ARControls.ARControl = Section.Controls.Item(iControl2)
-
-                        Dim oDescriptionFirstLine As ReportBase.ARControls.ARControl = Nothing
-                        Dim bShowPrepareSuppress As Boolean = False
 
                         If oControl.Name = "PROD_Name2" Then
                             oDescriptionFirstLine = Section.Controls.Item("PROD_Name2")
@@ -217,7 +217,10 @@ Namespace Reports.ActiveReport.Reports.Purchase
                     ' "_" matches no item-specific controls, so only the shared ones stay visible.
                     sPrefix = "_"
                 End If
-            Catch
+            Catch ex As Exception
+                ts.Warning1("Item type of detail row in report [" & Me.ReportEngine.ReportGUID & "] could not be determined: " & ex.Message)
+                ' "_" matches no item-specific controls, so only the shared ones stay visible.
+                sPrefix = "_"
             End Try
 
             Return sPrefix
