@@ -43,7 +43,7 @@ Namespace Reports.ActiveReport.Reports.Purchase
             Try
               ' GetLetterSignature is not looked up by reflection. It is called on the business
               ' item with the document's personnel ID.
-              If Method = "GetLetterSignature" Then
+              If String.Equals(Method, "GetLetterSignature", System.StringComparison.InvariantCultureIgnoreCase) Then
                 Control.Value = CType(Me.ReportEngine.BusinessItem, BusinessSuiteBase).GetLetterSignature(CType(TableMaster.GetValue(0, "PurchaseDocument_Personnel_ID"), Long), True)
               Else
                 ' The result is converted with CStr, so report functions should return text or
