@@ -309,7 +309,7 @@ Namespace Reports.ActiveReport.Reports
                     formatter.CurrentCulture = languageCulture
                 End If
 
-                ts.TraceEvent(TraceEventType.Verbose, 0, "Running report with paper [{0}] on printer [{1}]. Printer supports [{2}] paper sizes.", If(m_AR.PageSettings IsNot Nothing, m_AR.PageSettings.PaperName, String.Empty), m_AR.Document.Printer.PrinterName, m_AR.Document.Printer.PaperSizes.Count)
+                ts.TraceEvent(TraceEventType.Verbose, 0, "Running report with paper [{0}] on printer [{1}]. Printer supports [{2}] paper sizes.", If(m_AR.PageSettings IsNot Nothing, m_AR.PageSettings.PaperName, String.Empty), m_AR.Document.Printer.PrinterName, If(m_AR.Document.Printer.PaperSizes IsNot Nothing, m_AR.Document.Printer.PaperSizes.Count, 0))
                 If m_AR.Document.Printer.PaperSize IsNot Nothing Then
                     ts.TraceEvent(TraceEventType.Verbose, 0, "Default printer paper is: [{0}], {1} x {2}", m_AR.Document.Printer.PaperSize.PaperName, m_AR.Document.Printer.PaperSize.Width, m_AR.Document.Printer.PaperSize.Height)
                 End If
@@ -453,8 +453,8 @@ Namespace Reports.ActiveReport.Reports
                 If FormatFlags.ContainsKey(e) Then
                     Return FormatFlags(e)
                 End If
-                ' The text is split into at most two parts: the command word and everything after
-                ' it.
+                ' The text is first split into the command word and everything after it. SET and
+                ' WITHCONTROL split it into three parts and IF into four.
                 Dim l2() As String = Split(e, " ", 2)
                 Select Case l2(0).ToUpper(CultureInfo.InvariantCulture)
                     Case "VISIBLE"
@@ -463,10 +463,12 @@ Namespace Reports.ActiveReport.Reports
                             Return c.Visible
                         End If
                     Case "SET"
+                        l2 = Split(e, " ", 3)
                         If l2.Length > 2 Then
                             FormatFlags(l2(1)) = EvaluateExpr(c, l2(2))
                         End If
                     Case "IF"
+                        l2 = Split(e, " ", 4)
                         If l2.Length > 2 Then
                             If EvaluateCondition(c, l2(1)) Then
                                 Return EvaluateExpr(c, l2(2))
@@ -475,6 +477,7 @@ Namespace Reports.ActiveReport.Reports
                             End If
                         End If
                     Case "WITHCONTROL"
+                        l2 = Split(e, " ", 3)
                         If l2.Length > 2 Then
                             Dim c2 As ARControls.ARControl = CurrentSection.Controls()(l2(1))
                             If c2 IsNot Nothing Then
@@ -987,7 +990,7 @@ Namespace Reports.ActiveReport.Reports
                         ' The widest fractional part found across all rows decides the digit
                         ' count.
                         For iRow As Integer = 0 To tb.RowCount - 1
-                            iPrecision = Math.Max(iPrecision, GetDecimalPrecision(CDec(TableDetail.GetValue(iRow, fieldStructure.FieldName))))
+                            iPrecision = Math.Max(iPrecision, GetDecimalPrecision(CDec(tb.GetValue(iRow, fieldStructure.FieldName))))
                         Next
                         ' Build Digi Token
                         Dim strDigiToken As String = ""
@@ -1122,6 +1125,9 @@ Namespace Reports.ActiveReport.Reports
                                 ' SubInfo take effect in the new engine.
                                 Dim SubRE As New ReportEngine(m_RE.BusinessItem, srInfo.ReportGUID, SubInfo, False,
                                                                 m_RE.SelectedSubReportFilters, ReportEngine.ReportAsPdf)
+                                If srInfo.RE IsNot Nothing Then
+                                    srInfo.RE.Dispose()
+                                End If
                                 srInfo.RE = SubRE
                                 srInfo.SecurityGroupGUID = SubRE.ReportSecurityGroupGuid
                                 Dim SubReport As ReportBase = CType(SubRE.CreateReport, ReportBase)
