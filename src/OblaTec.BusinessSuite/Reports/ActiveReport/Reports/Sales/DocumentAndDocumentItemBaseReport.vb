@@ -129,10 +129,10 @@ Namespace Reports.ActiveReport.Reports.Sales
 						VerticalAdjust = TopMostAnchor.Top - ARC_THIS.Top
 					End If
 
+					Dim OriginalField As ReportBase.ARControls.ARControl = Nothing
+					Dim RestoreTop As Boolean = False
 					For ic As Integer = 0 To Section.Controls.Count - 1
 						Dim ctrl As ReportBase.ARControls.ARControl = Section.Controls(ic)
-						Dim OriginalField As ReportBase.ARControls.ARControl = Nothing
-						Dim RestoreTop As Boolean = False
 						If ctrl.Name = "PROD_Name2" Then
 							OriginalField = Section.Controls("PROD_Name2")
 						ElseIf ctrl.Name = "PROD_Description" Then
@@ -227,6 +227,7 @@ Namespace Reports.ActiveReport.Reports.Sales
 				' Any other line type gets "_", which keeps only the shared controls.
 				Return "_"
 			Catch 'noQA
+				Return "_"
 			End Try
 		End Function
 
