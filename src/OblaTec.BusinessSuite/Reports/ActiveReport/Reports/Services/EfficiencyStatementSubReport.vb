@@ -18,14 +18,12 @@ Namespace Reports.ActiveReport.Reports.Services
                 Dim detailCurrency As String = CStr(Section.Controls.Item("Currency").Value())
                 Dim bcCurrency As String = CStr(Section.Controls.Item("BC_Currency").Value())
 
-                ' BC_ controls are only ever made visible here, never hidden. Their default
-                ' visibility comes from the layout.
-                If detailCurrency <> bcCurrency Then
-                    For j As Int32 = 0 To Section.Controls.Count - 1
-                        Dim c As ARControls.ARControl = Section.Controls(j)
-                        If c.Name.StartsWith("BC_") Then c.Visible = True
-                    Next
-                End If
+                ' BC_ controls are shown for a foreign currency and hidden for the base
+                ' currency, on every group footer.
+                For j As Int32 = 0 To Section.Controls.Count - 1
+                    Dim c As ARControls.ARControl = Section.Controls(j)
+                    If c.Name.StartsWith("BC_") Then c.Visible = (detailCurrency <> bcCurrency)
+                Next
             End If
 
         End Sub
