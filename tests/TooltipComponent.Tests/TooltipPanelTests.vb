@@ -22,6 +22,16 @@ Public Class TooltipPanelTests
         End Using
     End Sub
 
+    <Theory>
+    <InlineData("<b>Saved</b> to C:\Export\june.csv", "Saved to C:\Export\june.csv")>
+    <InlineData("3 <b>open</b> items", "3 open items")>
+    Public Sub HtmlTextKeepsBackslashesAndLeadingDigits(html As String, shown As String)
+        Using t As New TestTooltip
+            Dim panel = t.Fill(New RichText.Params(html))(0)
+            Assert.Contains(shown, DirectCast(panel.Controls(0), System.Windows.Forms.RichTextBox).Text)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub PanelsFollowTheParamsInOrder()
         Using t As New TestTooltip
