@@ -51,4 +51,14 @@ Public Class AccountSearchTests
                          {found.GetValue(0, "Account_LastName"), found.GetValue(0, "Account_Street"), found.GetValue(0, "Account_Phone"), found.GetValue(0, "Account_Email")})
         End Using
     End Sub
+
+    <Fact>
+    Public Sub WithNoProviderKeyThePhoneFieldTakesWhatIsTyped()
+        LoggedInPortal.Begin()
+        LoggedInPortal.Registry("7506ad77-bdd9-489d-90ab-3dca368b6667", "")
+        Dim dialog = LoggedInPortal.OpenedItem(GetType(AccountSearch), 1, 0)
+        GetType(AccountSearch).GetMethod("OnCreate", BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, Type.EmptyTypes, Nothing).Invoke(dialog, Nothing)
+        dialog.Properties("Account_Phone").Value = "044 123 45 67"
+        Assert.Equal("044 123 45 67", dialog.Properties("Account_Phone").Value)
+    End Sub
 End Class
