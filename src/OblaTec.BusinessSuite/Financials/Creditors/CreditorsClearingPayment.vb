@@ -165,6 +165,8 @@ AND PurchaseDocument_DebtorRelationGuid='" & Replace(DeborRelationGuid, "'", "''
           Dim TG2 As TreeGrid = CType(Host.Control("TG2"), TreeGrid)
           AddSQLRestriction(TG1, "Runtime_Account_ID", "PurchaseDocument_Account_ID")
           AddSQLRestriction(TG2, "Runtime_Account_ID", "PurchaseDocument_Account_ID")
+          AddSQLRestriction(TG1, "Runtime_Currency_ID", "PurchaseDocument_Currency_ID")
+          AddSQLRestriction(TG2, "Runtime_Currency_ID", "PurchaseDocument_Currency_ID")
           TG1.RefreshData()
           TG2.RefreshData()
         End If
