@@ -91,13 +91,13 @@ Public Class ImportAccountsIdentifiers
             Dim AllLines As New ArrayList
             Dim LineNumber As Integer = 0
 
-            ' Reading stops at end of file or at the first empty line, and any lines after that
-            ' are ignored. All lines are buffered before processing starts.
+            ' Reading stops at end of file; empty lines are skipped. All lines are buffered
+            ' before processing starts.
             Dim line As String = sr.ReadLine
-            While (line <> "")
+            While Not line Is Nothing
                 LineNumber = LineNumber + 1
                 m_LogAtRow = LineNumber
-                AllLines.Add(line)
+                If line <> "" Then AllLines.Add(line)
 
                 line = sr.ReadLine
             End While
@@ -125,7 +125,7 @@ Public Class ImportAccountsIdentifiers
             End If
             If Not sr Is Nothing Then sr.Close()
             If DataFromFile = True Then
-                RenameFile(FilePath, "_ld" & Format(DateTime.Now, "ddMMyyy_hhmm"))
+                RenameFile(FilePath, "_ld" & Format(DateTime.Now, "ddMMyyy_HHmm"))
             End If
         End Try
 
