@@ -24,9 +24,7 @@ namespace Nortavex.Connectivity.DataImport
                 var path = config.ReaderElement.Element("Path").Value;
                 var folder = System.IO.Path.GetDirectoryName(path);
 
-                // The hh format is a 12-hour clock, so runs twelve hours apart on the same day get
-                // the same name and the later one overwrites the log.
-                var fileName = String.Format("ImportData_{0}_{1:yyyyMMdd_hhmmss}.log", config.GatewayName, DateTime.Now);
+                var fileName = String.Format("ImportData_{0}_{1:yyyyMMdd_HHmmss}.log", config.GatewayName, DateTime.Now);
 
                 // Log goes next to the source file; without a Path element the name stays null and
                 // Open throws.
