@@ -45,6 +45,7 @@ Namespace Interfaces.BELLERO.FromFile
                 ' Statements added in OnImportData are only queued on m_dbs. Nothing reaches the
                 ' database until Execute below.
                 m_dbs = Portal.CreateDBScript
+                m_IdentifierHelper.AsThreadSafe = AsThreadSafe
                 ' In thread-safe mode the script does not update the cache automatically.
                 If AsThreadSafe = True Then
                     m_dbs.AutomaticCacheUpdate = False
