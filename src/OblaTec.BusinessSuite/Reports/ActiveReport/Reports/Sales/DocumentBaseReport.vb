@@ -23,7 +23,7 @@ Public Class DocumentBaseReport
           Dim functionName As String = CStr(.Tag).Substring("reportfunction:".Length)
 
           Try
-            If functionName = "GetLetterSignature" Then
+            If String.Equals(functionName, "GetLetterSignature", StringComparison.InvariantCultureIgnoreCase) Then
 
               .Value = CType(ReportEngine.BusinessItem, BusinessSuiteBase).GetLetterSignature(CLng(TableMaster.GetValue(0, "SalesDocument_Personnel_ID")))
 
