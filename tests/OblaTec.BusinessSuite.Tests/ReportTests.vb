@@ -102,4 +102,26 @@ Public Class ReportTests
             Assert.True(CType(engine.ActiveReportDataBinder, ActiveReport.Reports.Sales.DataDocumentAndDocumentItemBaseReport).HasDiscount)
         End Using
     End Sub
+
+    ''' <summary>A purchase order with lines at two VAT rates lists both rates, one line each.</summary>
+    <Fact>
+    Public Sub APurchaseOrderListsEachVatRate()
+        LoggedInPortal.Begin()
+        LoggedInPortal.Known(Constants.Purchase.Objects.Order.Guid, 343)
+        LoggedInPortal.Rows("FROM terpPurchaseDocuments WHERE", "PurchaseDocument_ID, PurchaseDocument_BOID, PurchaseDocument_Number, PurchaseDocument_Date, Dimension_Name, " &
+            "PurchaseDocument_AddressDocumentTo, PurchaseDocument_Account_ID, PurchaseDocument_AccountContact_ID, PurchaseDocument_Company_ID",
+            1L, 343L, 2042L, Date.Today, "01", "Muster AG", 0L, 0L, 10L)
+        LoggedInPortal.Rows("GROUP BY Taxcode_Code HAVING SUM",
+            "Taxcode_Code, TaxPercent, Amount, AmountDisplay, AmountBC, AmountTax, AmountTaxBC, TaxCaption, TaxIsInclusive",
+            "V81", 8.1D, 150D, 150D, 150D, 12.15D, 12.15D, "VAT", 0,
+            "V26", 2.6D, 200D, 200D, 200D, 5.2D, 5.2D, "VAT", 0)
+        Dim layout As String = "<Report Name=""Order"" PrintWidth=""6""><Section Type=""ReportHeader"" Name=""ReportHeader"" Height=""0.3"">" &
+            TextBox("t1", 0, "Master.RuntimeTaxesCodes") & TextBox("t2", 2, "Master.RuntimeTaxesPercents") & TextBox("t3", 4, "Master.RuntimeAmountTotalsExcl") & "</Section></Report>"
+        Using engine = Report(GetType(OblaTec.BusinessSuite.Purchase.Documents.Order), GetType(ActiveReport.Reports.Purchase.DataDocumentAndDocumentItemBaseReport),
+                              "SELECT * FROM terpPurchaseDocuments WHERE PurchaseDocument_ID = 1", "", layout)
+            engine.RunReport()
+            Assert.Equal({"V81", "V26", "8.1", "2.6", "150.00", "200.00"},
+                         engine.ActiveReportReportBinder.Document.InnerDocument.Pages(0).Text.Split({vbCrLf, vbLf}, StringSplitOptions.None))
+        End Using
+    End Sub
 End Class
