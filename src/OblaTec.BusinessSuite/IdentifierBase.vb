@@ -173,9 +173,10 @@ Public Class IdentifierBase
 	''' </summary>
 	''' <param name="tool">HierarchicalTableTool</param>
 	''' <param name="parentDimensionId">long, Dimension_ID (not Item_ID) of current identifier</param>
+	''' <param name="allChildrenList">the dimensions collected so far, shared through the recursion; Nothing at the top</param>
 	''' <returns>List(Of long), list of all child dimensions</returns>
-	Private Shared Function GetAllChildren(ByRef tool As HierarchicalTableTool, ByRef parentDimensionId As Long) As List(Of Long)
-		Dim allChildrenList As New List(Of Long)
+	Private Shared Function GetAllChildren(ByRef tool As HierarchicalTableTool, ByRef parentDimensionId As Long, Optional allChildrenList As List(Of Long) = Nothing) As List(Of Long)
+		If allChildrenList Is Nothing Then allChildrenList = New List(Of Long)
 		Dim children As Long() = tool.GetChildren(parentDimensionId)
 		For Each childDimension As Long In children
 			' A dimension found twice among the collected descendants means the hierarchy is
@@ -184,22 +185,12 @@ Public Class IdentifierBase
 				Throw New InvalidConstraintException("The hierarchy of business objects of type Identifier is invalid.")
 			Else
 				allChildrenList.Add(childDimension)
-				CollectChildren(tool, childDimension, allChildrenList)
+				GetAllChildren(tool, childDimension, allChildrenList)
 			End If
 		Next
 
 		Return allChildrenList
 	End Function
-
-	Private Shared Sub CollectChildren(tool As HierarchicalTableTool, parentDimensionId As Long, allChildrenList As List(Of Long))
-		For Each childDimension As Long In tool.GetChildren(parentDimensionId)
-			If allChildrenList.Contains(childDimension) Then
-				Throw New InvalidConstraintException("The hierarchy of business objects of type Identifier is invalid.")
-			End If
-			allChildrenList.Add(childDimension)
-			CollectChildren(tool, childDimension, allChildrenList)
-		Next
-	End Sub
 
 	Public Shared Shadows Sub OnAddActionsMenu(sharedactions As BusinessObjects.SharedActions, ItemID As Long, boi As BusinessObjectInfo)
 		If sharedactions.MenuItem.KeyExists("propertychange") Then
