@@ -84,8 +84,8 @@ Public Class HoursByYear
         ' Actual holiday hours per year for this person, summed over services of one product.
         sql = "SELECT SUM(Service_Quantity) AS Ist, DATEPART(YEAR, Service_DateStart) AS Year "
         sql &= "FROM terpServices "
-        sql &= "WHERE Service_Personnel_ID = " & R.BusinessItem.ID
-        sql &= "AND Service_Product_ID = " & R.Portal.GetItemIDbyGUID("0d6a3ec6-478d-4e5d-b432-1a2e8b077437")
+        sql &= "WHERE Service_Personnel_ID = " & R.BusinessItem.ID & " "
+        sql &= "AND Service_Product_ID = " & R.Portal.GetItemIDbyGUID("0d6a3ec6-478d-4e5d-b432-1a2e8b077437") & " "
         sql &= "GROUP BY DATEPART(YEAR, Service_DateStart) "
         m_tbHolidayIsts = R.Portal.GetTable(sql)
 
@@ -264,9 +264,9 @@ Public Class ActualWeekHours
     End Sub
 
     Private Sub AddDate(ByVal WeekdayIndex As Int32)
-        ' Places the weekday in the week of Now, counted from Sunday, and keeps the time of Now.
+        ' Places the weekday in the week of Now, counted from Monday, and keeps the time of Now.
         ' For example, on a Wednesday, index 1 gives the Monday two days earlier.
-        Dim d As Date = DateAdd(DateInterval.Day, WeekdayIndex - DatePart(DateInterval.Weekday, Now, FirstDayOfWeek.Sunday, FirstWeekOfYear.Jan1) + 1, Now)
+        Dim d As Date = DateAdd(DateInterval.Day, WeekdayIndex - DatePart(DateInterval.Weekday, Now, FirstDayOfWeek.Monday, FirstWeekOfYear.Jan1), Now)
         TableDetail.Rows.Add(1)
         TableDetail.SetValue(TableDetail.RowCount - 1, "Date", d)
         ' Only Monday to Friday get target hours. Weekend rows leave Soll empty.
