@@ -367,13 +367,16 @@ Namespace Reports.ActiveReport
         End Sub
 
         ''' <summary>
-        ''' Only left clicks are handled. The document is read up front, so every command assumes
-        ''' the engine has a document.
+        ''' Only left clicks are handled. The document is read up front; it is Nothing after a
+        ''' failed rebuild disposed the report.
         ''' </summary>
         Protected Overrides Sub OnMenuItemClickInternal(ByVal sender As OblaTec.BW2Browser.Tools.MenuItem, ByVal Button As System.Windows.Forms.MouseButtons)
             If Button = System.Windows.Forms.MouseButtons.Left Then
 
-                Dim doc As GrapeCity.ActiveReports.Document.SectionDocument = CType(Me.m_ReportEngine.Document, ARDocument).InnerDocument
+                Dim doc As GrapeCity.ActiveReports.Document.SectionDocument = Nothing
+                If Not Me.m_ReportEngine Is Nothing AndAlso Not Me.m_ReportEngine.Document Is Nothing Then
+                    doc = CType(Me.m_ReportEngine.Document, ARDocument).InnerDocument
+                End If
 
                 Select Case sender.Key
                     ' A date change only stores the value; the report is rebuilt on RefreshReport.
@@ -770,7 +773,7 @@ Namespace Reports.ActiveReport
                         Do While enumerator_Filters.MoveNext
                             Dim SubReportFilterKey As String = CStr(enumerator_Filters.Current)
                             Dim SubReportFilter As SubReportFilter = CType(Filters.Item(enumerator_Filters.Current), SubReportFilter)
-                            Dim bolSubReportFilterSelected As Boolean = currentSubReportFilters.ContainsKey(enumerator_Filters.Current)
+                            Dim bolSubReportFilterSelected As Boolean = bolSubReportFiltersSelected AndAlso currentSubReportFilters.ContainsKey(enumerator_Filters.Current)
                             Dim Item As BW2Browser.Tools.MenuItem = MItem_Option.Add(SubReportFilterKey, BW2Browser.Tools.CheckBoxMenuItem.CheckBoxStyle.Button, bolSubReportFilterSelected, SubReportFilter.CaptionKey)
                             ' Filters preselected by the engine are registered by FullKey, so
                             ' HandleFilterSettings can later find and replace them.
@@ -1197,6 +1200,9 @@ Namespace Reports.ActiveReport
                     s = s.Substring(0, Me.GetStringCharactersFitted(Graphics, f.Font, s, New System.Drawing.SizeF(TB_OPTBUTTON_CAPTIONKEY_MAXLENGTH, f.Font.Height), New System.Drawing.StringFormat(System.Drawing.StringFormatFlags.NoWrap)))
                     s &= "..."
                 End If
+                f.Font.Dispose()
+                Graphics.Dispose()
+                wf.Dispose()
                 Return s
             End If
         End Function
@@ -1393,6 +1399,7 @@ Namespace Reports.ActiveReport
             Select Case ToDisk
                 Case "ToDisk"
                     Dim ReportFileName As String = Me.FileBrowse(Type)
+                    If ReportFileName = "" Then Exit Sub
 
                     If AllBIs Then
                         Me.SaveAllReportsAs(ReportFileName, Type)
@@ -1416,7 +1423,7 @@ Namespace Reports.ActiveReport
                 For i As Integer = 1 To Me.ReportEngine.DatasetOrientedIDs.Count
                     Me.ResetBItem(i)
                     Me.RecalculateReport()
-                    Me.m_ReportEngine.ActiveReportReportBinder.SaveAs(FileName, Type)
+                    Me.m_ReportEngine.ActiveReportReportBinder.SaveAs(System.IO.Path.Combine(System.IO.Path.GetDirectoryName(FileName), System.IO.Path.GetFileNameWithoutExtension(FileName) & "_" & i & System.IO.Path.GetExtension(FileName)), Type)
                     Me.ReportEngine.Portal.Application.DoEvents(True)
                     If Me.ReportEngine.Cancelled Then Exit For
                 Next
