@@ -268,7 +268,7 @@ Public Class DefinitionBase
                     Document = Nothing
                 Catch ex As Exception
                     If Not Document Is Nothing Then
-                        Document.Close(True)
+                        Document.Close(False)
                         Document = Nothing
                     End If
                     Trace(ex)
@@ -506,7 +506,6 @@ Public Class DefinitionBase
 
                 ' For multi-select sends the drafts are not opened one by one.
                 If Not IsMultiSelect Then
-                    dbs.Execute()
                     Portal.OpenItem(EmailItem.GUID).Show()
                 End If
             End If
