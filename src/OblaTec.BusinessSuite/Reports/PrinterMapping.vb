@@ -46,6 +46,7 @@ ORDER BY PrinterSetting_ComputerName DESC")
                 Dim CurrentPrinterComputer As String = TME_Result.GetValueAsString(0, "PrinterSetting_ComputerName")
                 ' The original scope is "all computers" only when the row found has no computer
                 ' name.
+                Me.Properties("Runtime_PrinterSetting_ApplyToAll").Value = String.IsNullOrEmpty(CurrentPrinterComputer)
                 Me.Properties("Runtime_PrinterSetting_ApplyToAll").OriginalValue = String.IsNullOrEmpty(CurrentPrinterComputer)
 
             End If
