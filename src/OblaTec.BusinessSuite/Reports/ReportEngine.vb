@@ -1404,6 +1404,9 @@ Namespace Reports
                                 CType(ardoc.InnerDocument.Printer, PrintDocument).PrinterSettings.DefaultPageSettings.PaperSize = CType(ab.Document.Printer, PrintDocument).DefaultPageSettings.PaperSize
 
                                 TraceDefaultPageSettings(ab, "next pages")
+                                offset = GetOffsetByPrinterName(CType(ardoc.InnerDocument.Printer, PrintDocument).PrinterSettings.PrinterName)
+                                offsetHandler = Nothing
+                                If offset.X <> 0 OrElse offset.Y <> 0 Then offsetHandler = New OffsetPage(offset)
                                 PrintDocument(ardoc, offsetHandler)
                                 If Cancelled Then Exit Sub
                             End If
