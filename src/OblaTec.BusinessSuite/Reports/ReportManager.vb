@@ -202,6 +202,7 @@ Namespace Reports
                 Catch ex As Exception
                     BItem.Portal.Trace.Log(ex, BItem)
                     BItem.MsgBox(ex.Message)
+                    Return
                 Finally
                     If Item IsNot Nothing Then
                         Item.Close()
@@ -209,7 +210,7 @@ Namespace Reports
                     End If
                 End Try
 
-                ' This delete runs after the upload block whatever its outcome, and its errors are
+                ' This delete runs only after the upload block succeeds, and its errors are
                 ' ignored.
                 Try
                     FileFunctions.DeleteFile(ReportFileName)
@@ -267,6 +268,7 @@ Namespace Reports
                     End If
                 Catch ex As Exception
                     BItem.Portal.Trace.UserTrace(ex, BItem)
+                    Return
                 Finally
                     If Item IsNot Nothing Then
                         Item.Close()
