@@ -88,6 +88,7 @@ Public Class AddCreditors
             'CREDITORS => LINK TO DOCUMENT (SalesDocuments_ID)
             Dim TG As BW2Browser.Controls.TreeGrid = CType(Me.Host.Control("TGCreditors"), BW2Browser.Controls.TreeGrid)
             Dim CreditorIDList As String = TextConverter.Join(TG.GetSelectedIDs, ",")
+            If String.IsNullOrEmpty(CreditorIDList) Then Exit Sub
             Dim strPostFix As String = "SELECT PurchaseDocument_ID, PurchaseDocument_BOID, PurchaseDocument_Date, PurchaseDocument_Number, PurchaseDocument_AmountTotal, Account_LastName, Account_FirstName"
             strPostFix &= " FROM terpPurchaseDocuments INNER JOIN terpAccounts ON PurchaseDocument_Account_ID=Account_ID"
             strPostFix &= " WHERE PurchaseDocument_ID IN (" & CreditorIDList & ")"
