@@ -174,6 +174,8 @@ Namespace Sales.Documents
             tDBScript.AddBeginTransaction()
             tDBScript.AddCommitAllTransactionsOnExecute()
 
+            Dim tNodeOrderBefore = Properties("Runtime_DropTarget_NodeOrder").Value
+
             ' The grouping mode is the accounting-detail selection from the dialog.
             SaveSelectedService(BOIDs,
                                 mIDs,
@@ -181,11 +183,14 @@ Namespace Sales.Documents
                                 tDBScript
                                )
 
-            ' Failures while executing the script are logged here and not passed on.
+            ' Failures while executing the script are logged here, the node order is restored and
+            ' the error is passed on.
             Try
                 tDBScript.Execute()
             Catch ex As Exception
                 Portal.Trace.Log(ex, Me)
+                Properties("Runtime_DropTarget_NodeOrder").Value = tNodeOrderBefore
+                Throw
             End Try
         End Sub
 
