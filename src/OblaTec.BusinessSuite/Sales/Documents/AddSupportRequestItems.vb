@@ -139,7 +139,7 @@ Namespace Sales.Documents
             ProcessTo_Invoice.CheckSelectedLines(Nortavex.Business.Constants.Sales.Objects.Invoice.Guid, itemTable, SalesPurchaseDocuments.DocumentCode(Nortavex.Business.Constants.Sales.Objects.SupportRequestDeliveryNote.Guid))
             ' The invoice is saved and unlocked first so that it can be reopened by ID below with
             ' its current state. Failures up to here propagate to the caller. Failures inside the
-            ' following Try are only logged.
+            ' following Try are logged and then propagate to the caller as well.
             If Not Parent.SaveAndUnlock() Then
                 Throw New BW2CancelledException("Failed to save and unlock invoice")
             End If
@@ -179,6 +179,7 @@ Namespace Sales.Documents
                 Properties("Runtime_DropTarget_NodeOrder").Value = startOrder + (lines.Count - 1 + 1) * orderStep
             Catch ex As Exception
                 Portal.Trace.Log(ex, Me)
+                Throw
             Finally
                 ' Runs on success and on a logged failure, so the reopened invoice is never left
                 ' open.
