@@ -777,7 +777,7 @@ Public MustInherit Class DocumentBase
             If tg.ShowTBNewAsSeparateIcons AndAlso evargs.BusinessObjectInfo.GUID = Constants.Sales.Groups.Lines.Guid Then
                 documentLinesBOs.Sort(Comparer(Of BusinessObjectInfo).Create(Function(x, y)
                                                                                  For Each c In documentLinesGuids
-                                                                                     If x.GUID.Equals(c) Then Return -1
+                                                                                     If x.GUID.Equals(c) Then Return If(y.GUID.Equals(c), 0, -1)
                                                                                      If y.GUID.Equals(c) Then Return 1
                                                                                  Next
                                                                                  Return 0
@@ -1305,7 +1305,7 @@ Public MustInherit Class DocumentBase
             End If
         Else
             If asteriskIndex <> -1 Then
-                Return control.Page.CurrentCaption.Substring(0, asteriskIndex)
+                Return control.Page.CurrentCaption.Substring(0, asteriskIndex).TrimEnd()
             Else
                 Return control.Page.CurrentCaption
             End If
