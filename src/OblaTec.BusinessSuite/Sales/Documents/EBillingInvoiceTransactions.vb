@@ -131,10 +131,13 @@ Namespace Sales.Documents
                             Dim index As Integer = m_EInvoices.GetRowIndex(entityId)
                             identifiers(0) = CType(m_EInvoices.InnerTable.GetValue(index, "EBillServiceInvoice_Identifier"), String)
                             ' Double-click always saves the invoice XML, never the response. A
-                            ' missing XML raises no message on this path.
-                            SaveInvoiceXmls(localPath, identifiers, False)
+                            ' missing XML raises a message after the folder has been opened.
+                            Dim success As Boolean = SaveInvoiceXmls(localPath, identifiers, False)
                             'open the whole folder and hope that it only contains the required files
                             Shell("Explorer.exe /e,/root,""" & localPath & """", AppWinStyle.NormalFocus)
+                            If Not success Then
+                                Throw New Nortavex.LocalizableException("EBillServiceFailedToSaveXML", "Some requested XMLs don't exist")
+                            End If
                         End If
                     End If
                 End If
