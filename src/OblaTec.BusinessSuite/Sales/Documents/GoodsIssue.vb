@@ -308,6 +308,8 @@ WHERE SalesDocumentItem_SalesDocument_ID = {ID}")).Select(Function(r) New ItemUn
 
                 ' Nothing or an empty array means no selection, so nothing is queued or executed.
                 If WarehousePlaceItems Is Nothing OrElse WarehousePlaceItems.Length = 0 Then Return
+                ' A new document is saved first so the items get a real document ID.
+                If ID = 0 Then Save()
                 For RowIndex As Integer = 0 To WarehousePlaceItems.GetUpperBound(0)
                     Dim WarehousePlaceItem_Source As BusinessItem = OpenItem(WarehousePlaceItems(RowIndex), BusinessItem.OpenStyle.OpenForWrite, Nothing)
 
