@@ -105,10 +105,12 @@ Public Class OverviewSalesDocuments
                                                      AddHandler importCom.OnProgressChanged, backgroundProgressHandler
                                                      AddHandler importCom.OnOrderValidation, totalAmountValidationHandler
                                                      AddHandler importCom.OnOrderError, errorHandler
+                                                     Try
                                                      importCom.ImportOrders()
-                                                     ' Reached only when ImportOrders returns; an
-                                                     ' exception, including the No cancellation above,
-                                                     ' skips this removal and the notification below.
+                                                     Finally
+                                                     ' Runs whether ImportOrders returns or throws,
+                                                     ' including the No cancellation above, so the
+                                                     ' removal and the notification below always happen.
                                                      RemoveHandler importCom.OnOrderError, errorHandler
                                                      RemoveHandler importCom.OnOrderValidation, totalAmountValidationHandler
                                                      RemoveHandler importCom.OnProgressChanged, backgroundProgressHandler
@@ -128,6 +130,7 @@ Public Class OverviewSalesDocuments
                                                                                         GetCaptionByKey("ShopOrderValidationErrorsNotificationSubject"),
                                                                                         messageBuilder.ToString()))
                                                      End If
+                                                     End Try
 
                                                  End Sub)
             End Select
