@@ -99,9 +99,12 @@ Namespace Sales.Documents
                         sSQL = "SELECT ProductVariantDemandItem_ID FROM terpProductsVariantsDemandsItems "
                         sSQL &= "WHERE ProductVariantDemandItem_SalesDocumentItem_ID IN (" & deletedSDIIDs & ")"
                         ' The ids are selected before the delete is queued, so the server event
-                        ' below can still name the notes after their rows are gone.
-                        dbs.AddSelect("DeletedReqNoteIds", sSQL)
-                        dbs.AddDeleteItemsUnchecked(sSQL, Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64"))
+                        ' below can still name the notes after their rows are gone. Only open
+                        ' requisition notes are selected; done ones stay.
+                        dbs.AddSelect("DeletedReqNoteIds", sSQL & " AND ProductVariantDemandItem_BOID = @1 AND ProductVariantDemandItem_Status_Dimension_ID <> @2", Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64"), doneStatusId)
+                        dbs.AddIf(BW2Global.DBCondition.NonEmpty, "DeletedReqNoteIds")
+                        dbs.AddDeleteItemsUnchecked("SELECT ProductVariantDemandItem_ID FROM terpProductsVariantsDemandsItems WHERE ProductVariantDemandItem_ID IN ([{ForEach.ResultSet.DeletedReqNoteIds.ProductVariantDemandItem_ID}])", Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64"))
+                        dbs.AddEndIf()
                         'post Server Event Type: Deleted Sales Document Item (OverwriteProposal - ServerEventEnum = 12)
                         Portal.CurrentInstance.PostServerEvent(dbs, BW2Global.ServerEventEnum.DeleteEvent, "[{ForEach.ResultSet.DeletedReqNoteIds.ProductVariantDemandItem_ID}]", CStr(Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64")), Long.MaxValue, Long.MaxValue, "", "")
                     End If
