@@ -158,6 +158,7 @@ Namespace Sales.Documents
                 m_biSalesDocumentItem = biSalesDocument.OpenItem(salesDocumentItemId, Nortavex.Business.Constants.Sales.Objects.ProductLine.Id, BusinessItem.OpenStyle.Normal)
                 Dim salesDocumentId = CLng(m_biSalesDocumentItem.Properties("SalesDocumentItem_SalesDocument_ID").Value)
                 If salesDocumentId <> biSalesDocument.ID Then
+                    m_biSalesDocumentItem.Close()
                     Throw New InvalidOperationException(String.Format("Wrong document id in sales document item. Item id {0}, expected document id: {1}, actual document id: {2}", salesDocumentItemId, biSalesDocument.ID, salesDocumentId))
                 End If
                 ' The variant is read once here. WarehouseId and the quantities are read live from
