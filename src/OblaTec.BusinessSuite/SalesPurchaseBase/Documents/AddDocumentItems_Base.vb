@@ -82,6 +82,7 @@ Namespace SalesPurchaseBase.Documents
                     Me.Menus("SaveDocumentItems").Click()
                 End If
             Catch ex As Exception
+                MsgBox(ex.Message, "Prime")
             End Try
         End Sub
     End Class
