@@ -235,14 +235,13 @@ Public MustInherit Class Conversion
         ' keeps its own initial edit status instead of the source's.
         Dim originalCreateStatus As Long = CLng(tbi.Properties(Prefix & "Document_Edit_Status_Dimension_ID").Value)
         tbi.CopyFrom(sbi)
+        Me.CopyDocumentManagementProperties(tbi, sbi)
         tbi.Properties(Prefix & "Document_Edit_Status_Dimension_ID").ManagedValue = originalCreateStatus
         tbi.Properties(Prefix & "Document_Status_Dimension_ID").ManagedValue = NewDocumentEditStatus
         If Prefix = "Sales" Then
             ' Initialer Wert ist Ja, diese Info würde sich aber nur auf das Ausgangsdokument beziehen, ist aber im Folgedokument falsch
             tbi.Properties(Prefix & "Document_InvoiceDelivered").ManagedValue = False
         End If
-
-        Me.CopyDocumentManagementProperties(tbi, sbi)
 
         Return tbi
     End Function
