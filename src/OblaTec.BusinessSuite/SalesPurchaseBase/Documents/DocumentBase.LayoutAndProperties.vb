@@ -217,7 +217,7 @@ Namespace SalesPurchaseBase.Documents
           ' to 0.05 becomes 100.05.
           If ID = 0 Then
             Dim NewCorrection As Decimal = CType(Properties(Prefix & "Document_AmountRoundingCorrection").Value, Decimal)
-            Dim OldCorrection As Decimal = CType(Properties(Prefix & "Document_AmountRoundingCorrection").OriginalValue, Decimal)
+            Dim OldCorrection As Decimal = CType(OldValue, Decimal)
             Properties(m_Prefix & "Document_AmountTotal").ManagedValue = CType(Properties(m_Prefix & "Document_AmountTotal").ManagedValue, Decimal) + NewCorrection - OldCorrection
           Else
             ' A saved document stores the correction and recalculates its amounts in one
