@@ -271,7 +271,7 @@ Namespace SalesPurchaseBase.Documents
 					Try
 						Dim etn As Long()
 						Dim cids As Long() = DirectCast(Host.Control("TGCreditorsCharged"), TreeGrid).GetSelectedIDs(etn)
-						Dim dbs As Database.DBScript = Portal.CreateDBScript
+						Using dbs As Database.DBScript = Portal.CreateDBScript
 						dbs.AddBeginTransaction()
 						dbs.AddCommitAllTransactionsOnExecute()
 						For i As Integer = 0 To cids.GetUpperBound(0)
@@ -281,6 +281,7 @@ Namespace SalesPurchaseBase.Documents
 							Portal.PostServerEvent(dbs, ServerEventEnum.UpdateEvent, cids(i), etn(i), Portal.User.ID, Long.MaxValue)
 						Next
 						dbs.Execute()
+						End Using
 					Catch ex As BW2Exception
 						MsgBox(ex.Message, "Prime")
 					End Try
@@ -326,6 +327,7 @@ Namespace SalesPurchaseBase.Documents
 							End If
 						Catch ex As Exception
 							Portal.CurrentInstance.Trace.Log(ex)
+							MsgBox(ex.Message, "Prime")
 						Finally
 							If ddb IsNot Nothing AndAlso ddb.IsClosed = False Then ddb.Close()
 						End Try
