@@ -46,11 +46,11 @@ Namespace SalesPurchaseBase.Documents
                     Try
                         CompanyActive = Portal.Cache.GetItemBoolean(CompanyId, "[{Company_Active}]")
                     Catch ex As Exception
-                        ' A failed lookup leaves CompanyActive False, which makes the document
-                        ' read-only just below.
+                        ' A failed lookup sets CompanyActive True, so the check just below does
+                        ' not make the document read-only.
                         Portal.Trace.Log(ex, "Failed to check company activity property from cache")
                         ' Do not check company activity in this case.
-                        CompanyActive = False
+                        CompanyActive = True
                     End Try
                     If Not CompanyActive Then
                         Me.ReadOnly = True
@@ -390,6 +390,7 @@ AND {4}DocumentItem_BOID IN ({5})", Prefix, Prefix, Prefix, ID, Prefix, String.J
                 Catch ex As Exception
                     Portal.Trace.Log(ex, Me)
                     Portal.CloseItems(itms, Me)
+                    Throw
                 End Try
                 dbs.AddSQL($"UPDATE terp{m_Prefix}Documents SET {m_Prefix}Document_Discount={sender.GetValueSQL(True, DateFormat.GeneralDate)} WHERE {m_Prefix}Document_ID={ID}")
                 dbs.Execute()
