@@ -317,8 +317,8 @@ Namespace SalesPurchaseBase.Documents
             ' 12.32 gives (1234 % 5) - 2 = 2, so -0.02 and 12.30.
             dbs.AddSelect("TaxRounding", "SELECT " _
                 & "dbo.BW2_BankersRound([{ResultSet.Precision.CurrBase}]*[{ResultSet.TotalAmount.TotalTax}],0)/[{ResultSet.Precision.CurrBase}] - [{ResultSet.TotalAmount.TotalTax}] AS MainRoundingDiff, " _
-                & "-CONVERT(money,((CONVERT(bigint,(dbo.BW2_BankersRound([{ResultSet.Precision.CurrBase}]*[{ResultSet.TotalAmount.TotalTax}],0)+[{ResultSet.Precision.CurrCorr}])) " _
-                & "% [{ResultSet.Precision.CurrSplit}])-[{ResultSet.Precision.CurrCorr}]))/[{ResultSet.Precision.CurrBase}] AS CurrRoundingDiff")
+                & "-CONVERT(money,((CONVERT(bigint,(dbo.BW2_BankersRound([{ResultSet.Precision.CurrBase}]*[{ResultSet.TotalAmount.TotalTax}],0)+([{ResultSet.Precision.CurrCorr}]*SIGN([{ResultSet.TotalAmount.TotalTax}])))) " _
+                & "% [{ResultSet.Precision.CurrSplit}])-([{ResultSet.Precision.CurrCorr}]*SIGN([{ResultSet.TotalAmount.TotalTax}]))))/[{ResultSet.Precision.CurrBase}] AS CurrRoundingDiff")
             dbs.AddSelect("FinalTotalTax", "SELECT [{ResultSet.TotalAmount.TotalTax}]+[{ResultSet.TaxRounding.MainRoundingDiff}]+[{ResultSet.TaxRounding.CurrRoundingDiff}] AS TotalTax")
             dbs.AddSelect("CorrTotalAmount", "SELECT [{ResultSet.TotalAmount.TotalAmount}]+[{ResultSet.FinalTotalTax.TotalTax}] AS TotalAmount")
             ' Re-creates Precision from the amount modulus under the same name, so TaxRounding
