@@ -137,9 +137,8 @@ Namespace SalesPurchaseBase.Documents
         End Sub
 
         Private Shared Async Sub RunAsBackgroundProcessAsync(ByVal aci As ActionCallerInfo, ByVal action As Func(Of DocumentBase, Task))
-            ' Exits only on an empty range. With a null range the nullable comparison yields
-            ' Nothing, which If treats as False, so execution continues.
-            If aci.RelatedItemIDRange?.Length = 0 Then
+            ' Exits on a null or empty range.
+            If aci.RelatedItemIDRange Is Nothing OrElse aci.RelatedItemIDRange.Length = 0 Then
                 Exit Sub
             End If
 
@@ -147,7 +146,11 @@ Namespace SalesPurchaseBase.Documents
             ' A single selected document that is also the calling item runs inline, with no
             ' background process or progress reporting.
             If aci.RelatedItemIDRange.Length = 1 AndAlso TypeOf callingItem Is DocumentBase Then
-                Await action(DirectCast(callingItem, DocumentBase))
+                Try
+                    Await action(DirectCast(callingItem, DocumentBase))
+                Catch ex As Exception
+                    ts.Error1(ex, String.Format("BackGround action for document {0} failed", DirectCast(callingItem, DocumentBase).Number))
+                End Try
             Else
                 ' The process window is disposed automatically and kept open only when an error
                 ' occurred.
