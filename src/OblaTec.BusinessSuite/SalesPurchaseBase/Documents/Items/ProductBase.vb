@@ -1135,7 +1135,7 @@ WHERE {Prefix}DocumentItem_ID = {ItemID}")
                     'Formel generisch, vorausgesetzt dass ein Kundenbestellung immer zu einer Kundenrechnung und die Kundenrechnung ein oder mehrere Kundenbestellungen bezieht,
                     '###########################################################################################################
 #Region "SalesDocumentsItems"
-                    dbs.AddSQL("UPDATE terp" & prefix & "DocumentsItems SET " & prefix & "DocumentItem_Invoiced_Quantity=COALESCE(CASE WHEN " & prefix & "Document_ID IS NOT NULL THEN 0 ELSE " & prefix & "DocumentItem_Quantity END,0) FROM terp" & prefix & "DocumentsItems LEFT JOIN terp" & prefix & "Documents ON " & prefix & "Document_ID=" & prefix & "DocumentItem_" & prefix & "Document_ID AND " & prefix & "Document_Edit_Status_Dimension_ID<>" & DocumentEditStatus.ID.Deleted & " WHERE " & prefix & "DocumentItem_ID=" & myID)
+                    dbs.AddSQL("UPDATE terp" & prefix & "DocumentsItems SET " & prefix & "DocumentItem_Invoiced_Quantity=COALESCE(CASE WHEN " & prefix & "Document_ID IS NULL THEN 0 ELSE " & prefix & "DocumentItem_Quantity END,0) FROM terp" & prefix & "DocumentsItems LEFT JOIN terp" & prefix & "Documents ON " & prefix & "Document_ID=" & prefix & "DocumentItem_" & prefix & "Document_ID AND " & prefix & "Document_Edit_Status_Dimension_ID<>" & DocumentEditStatus.ID.Deleted & " WHERE " & prefix & "DocumentItem_ID=" & myID)
 
 #End Region
 
