@@ -177,8 +177,8 @@ Namespace SalesPurchaseBase.Documents.Items
 				If added = False Then
 					Properties(m_Prefix & "DocumentItem_NodeOrder").Value = CDbl(GetSQLValue(
 						String.Concat(
-							"SELECT MAX(SalesDocumentItem_NodeOrder) ",
-							"FROM terpSalesDocumentsItems WHERE SalesDocumentItem_SalesDocument_ID=",
+							"SELECT MAX(", m_Prefix, "DocumentItem_NodeOrder) ",
+							"FROM terp", m_Prefix, "DocumentsItems WHERE ", m_Prefix, "DocumentItem_", m_Prefix, "Document_ID=",
 							CLng(Properties(m_Prefix & "DocumentItem_" & m_Prefix & "Document_ID").Value)))) + 1
 				End If
 
@@ -393,7 +393,7 @@ Namespace SalesPurchaseBase.Documents.Items
 			Me.ReadOnly = False
 			MyBase.SetReadOnly()
 			If (Me.ReadOnly = False) Then
-				If (Parent.ReadOnly = True) Then Me.ReadOnly = True
+				If (Parent IsNot Nothing) AndAlso (Parent.ReadOnly = True) Then Me.ReadOnly = True
 				If CBool(Properties(Prefix & "DocumentItem_Completed").Value) Then Me.ReadOnly = True
 				If (Me.ID <> 0) AndAlso (Not HasDocumentParent()) Then Me.ReadOnly = True
 			End If
