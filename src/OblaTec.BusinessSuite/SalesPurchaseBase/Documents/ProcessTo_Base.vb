@@ -595,7 +595,7 @@ Namespace SalesPurchaseBase.Documents
         ''' </summary>
         Protected Overridable Function IsEditable(t As BW2Browser.Tools.Table, ix As Integer, bDefault As Boolean) As Boolean
             If bDefault Then
-                Dim nBOID As Long = CLng(t.GetValue(ix, "SalesDocumentItem_BOID"))
+                Dim nBOID As Long = CLng(t.GetValue(ix, Prefix & "DocumentItem_BOID"))
                 Dim info As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(nBOID)
                 If info.GUID <> "2302b62e-6a2e-4d5c-b2de-599054c823e8" Then
                     Return False
