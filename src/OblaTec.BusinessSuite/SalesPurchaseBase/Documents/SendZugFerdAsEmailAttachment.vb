@@ -99,6 +99,7 @@ Namespace SalesPurchaseBase.Documents
                 If (Not String.IsNullOrEmpty(signedReportPath)) Then
                     Try
                         System.IO.File.Delete(signedReportPath)
+                        System.IO.Directory.Delete(tempDirectoryPath, True)
                     Catch ex As Exception
                         Portal.CurrentInstance.Trace.Log(ex, "Failed to delete temporary pdf file " & signedReportPath)
                     End Try
