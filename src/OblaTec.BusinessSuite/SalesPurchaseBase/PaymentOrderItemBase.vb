@@ -17,7 +17,7 @@ Namespace SalesPurchaseBase
                 Dim sourceID As Int64 = aci.RelatedItemIDRange(0)
 
                 iaSource = Portal.CurrentInstance.OpenItem(sourceID, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, Nothing)
-                Dim defaultPaymentDate As Date = iaSource.Properties(Prefix & "PaymentOrderItem_InstructionDate").Value
+                Dim defaultPaymentDate As Date = iaSource.Properties(Prefix & "PaymentOrderItem_PaymentDate").Value
                 Dim paymentDate As Date = OblaTec.BW2Browser.Application.InputDate(iaSource, "Date", defaultPaymentDate, Date.MinValue, Date.MaxValue, "Prime", "msgbox2", Nothing)
                 iaSource.Close()
                 ' A result of Date.MinValue stops before any order is changed.
