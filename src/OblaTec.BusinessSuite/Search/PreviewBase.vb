@@ -366,7 +366,7 @@ Namespace Search
             Dim boid As Long = ID.Value
             If boid <> 0 AndAlso Portal.ConfigurationInfo.BusinessObjectInfos.Exists(boid) Then
               If Not (Portal.ConfigurationInfo.BusinessObjectInfos.Item(boid).TrackReads) Then
-                Return 'forget about it
+                Continue For 'forget about it
               End If
             End If
 
@@ -506,7 +506,7 @@ Namespace Search
           Dim currentColSpan As Integer = 1
           Dim totalColSpan As Integer = ((count + 1) * 2)
           If totalColSpan <> Me.m_MaxColsCount Then
-            currentColSpan = m_MaxColsCount - totalColSpan
+            currentColSpan = m_MaxColsCount - totalColSpan + 1
           End If
 
           For i As Integer = 0 To config.GetUpperBound(0)
@@ -514,6 +514,7 @@ Namespace Search
             Dim caption As String = MyBase.GetCaptionByKey(pname)
             Dim toSuppress As Boolean = False
             Dim text As String = Me.GetPropertyValue(pname, table.GetValue(pname), toSuppress, "")
+            text = HttpUtility.HtmlEncode(text)
 
             If Not toSuppress Then
               If i = config.GetUpperBound(0) AndAlso currentColSpan > 1 Then
@@ -765,7 +766,7 @@ Namespace Search
             For b As Integer = 1 To bits.GetUpperBound(0)
               Dim pos As Integer = bits(b).IndexOf("}]")
               If pos >= 0 Then
-                line = bits(b).Substring(0, pos).ToLower(CultureInfo.InvariantCulture)
+                line = bits(b).Substring(0, pos)
                 bits(b) = bits(b).Substring(pos + 2)
 
                 pos = line.IndexOf(":")
@@ -774,6 +775,7 @@ Namespace Search
                   suppressIf = line.Substring(pos + 1)
                   line = line.Substring(0, pos)
                 End If
+                line = line.ToLower(CultureInfo.InvariantCulture)
                 Dim s As String = HtmlEncode(GetPropertyDisplayValue(table, line, suppressIf))
                 suppressFollowup = (s = "")
                 text = text & s
