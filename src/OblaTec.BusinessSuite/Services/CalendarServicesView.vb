@@ -298,7 +298,7 @@ Public Class CalendarServicesView
 
 		'Products
 		id = CLng(GetPartData(tTable, RowIndex, "Service_Product_ID"))
-		If id <> 0 AndAlso id <> Portal.User.ID Then
+		If id <> 0 Then
 			Dim txt As String = Application.Portal.Cache.GetItemTextMedium(id)
 			If txt <> "" Then
 				If prefix <> "" Then prefix &= ", "
