@@ -180,6 +180,7 @@ Public Class ReportExpensesWizard
 
             Catch ex As Exception
                 Portal.Trace.Log(ex,Me)
+                Throw
             End Try
 
 
