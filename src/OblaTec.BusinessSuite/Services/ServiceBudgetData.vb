@@ -60,6 +60,10 @@ Namespace Services
             Task.Factory.StartNew(Sub()
                                       LoadBudgetData()
                                   End Sub).ContinueWith(Sub(t)
+                                                            If t.IsFaulted Then
+                                                                m_Portal.Trace.Log(t.Exception, Me)
+                                                                Return
+                                                            End If
                                                             RaiseBudgetLoadedEvent()
                                                         End Sub, scheduler)
         End Sub
