@@ -88,7 +88,7 @@ Public Class IdentifierHelper
 				Dim IDfTargetkey As Object = GetIdentifierID(DBS, NewKey)
 				Dim bCancel As Boolean = False
 				OnCreateIdentifierLink(ItemID, IDfTargetkey, bCancel)
-				If bCancel = False Then CreateIdentifierLink(DBS, ItemID, IDfTargetkey)
+				If bCancel = False AndAlso IDfTargetkey IsNot Nothing Then CreateIdentifierLink(DBS, ItemID, IDfTargetkey)
 			End If
 		Next
 	End Sub
@@ -247,8 +247,15 @@ Public Class IdentifierHelper
 		' Lookup order is the loaded tables, then identifiers created by this instance, and only
 		' then a new identifier.
 		If FieldID Is Nothing Then
-			FieldID = OnGetIdentifierID(FieldCode)
-			If FieldID Is Nothing Then FieldID = CreateIdentifier(DBS, ParentFieldID, FieldCode, FieldCaption)
+			If AsThreadSafe = True Then
+				SyncLock SyncObject
+					FieldID = OnGetIdentifierID(FieldCode)
+					If FieldID Is Nothing Then FieldID = CreateIdentifier(DBS, ParentFieldID, FieldCode, FieldCaption)
+				End SyncLock
+			Else
+				FieldID = OnGetIdentifierID(FieldCode)
+				If FieldID Is Nothing Then FieldID = CreateIdentifier(DBS, ParentFieldID, FieldCode, FieldCaption)
+			End If
 		End If
 		Return FieldID
 	End Function
