@@ -136,12 +136,15 @@ Namespace Warehouse
          Dim quantity As Decimal = 0
          Dim hasShortage = False
          Dim allRequireDelivery = True
+         Dim noneRequireDelivery = True
          For i = 0 To selectedIds.GetUpperBound(0)
             Dim rowIndex As Integer = table.GetRowIndex(selectedIds(i), tgDocumentDetails.IDColumn)
             Dim id = GetOrderLineId(table, rowIndex)
-            bookedQuantity = GetOrderLineBookedQuantity(table, rowIndex)
-            quantity = GetOrderLineQuantity(table, rowIndex)
-            allRequireDelivery = GetOrderLineRequiresDelivery(table, rowIndex)
+            bookedQuantity += GetOrderLineBookedQuantity(table, rowIndex)
+            quantity += GetOrderLineQuantity(table, rowIndex)
+            Dim requiresDelivery = GetOrderLineRequiresDelivery(table, rowIndex)
+            allRequireDelivery = allRequireDelivery AndAlso requiresDelivery
+            noneRequireDelivery = noneRequireDelivery AndAlso Not requiresDelivery
             If CBool(table.GetValue(rowIndex, "Runtime_Shortage")) Then
                hasShortage = True
             End If
@@ -152,8 +155,8 @@ Namespace Warehouse
          ' selected row is flagged short.
          Menus("UndoGetFromWarehouse").Enabled = allRequireDelivery AndAlso bookedQuantity > 0
          Menus("GetFromWarehouse").Enabled = allRequireDelivery AndAlso quantity > bookedQuantity AndAlso Not hasShortage
-         Menus("ResetDeliveredQuantity").Enabled = Not allRequireDelivery AndAlso bookedQuantity > 0
-         Menus("UpdateDeliveredQuantity").Enabled = Not allRequireDelivery AndAlso quantity > bookedQuantity
+         Menus("ResetDeliveredQuantity").Enabled = noneRequireDelivery AndAlso bookedQuantity > 0
+         Menus("UpdateDeliveredQuantity").Enabled = noneRequireDelivery AndAlso quantity > bookedQuantity
 
 
       End Sub
@@ -202,6 +205,7 @@ Namespace Warehouse
          Dim orderLinesTable As Tools.Table = Nothing
          If isDocumentGridAction Then
             Dim selectedDocumentIds As Long() = DirectCast(Host.Control(TGDocumentControlName), Controls.TreeGrid).GetSelectedIDs
+            If selectedDocumentIds.Length = 0 Then Return orderIds
             orderLinesTable = GetTable(GetOrderLinesForOrdersQuery(selectedDocumentIds))
             For i As Integer = 0 To selectedDocumentIds.Length - 1
                Dim id As Long = selectedDocumentIds(i)
