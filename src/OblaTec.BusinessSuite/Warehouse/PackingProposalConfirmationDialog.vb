@@ -11,7 +11,7 @@ Public Class PackingProposalConfirmationDialog
     Protected Const PackingQuantityColumnName As String = "PackingQuantity"
     Protected WithEvents m_Grid As BW2Browser.Controls.TreeGrid
     Protected m_PackingDocumentItem As PackingDocument.PackingDocumentItem
-    Protected m_SelectedWarehouseItemIds As Long()
+    Protected m_SelectedWarehouseItemIds As Long() = New Long() {}
     Protected Shared ts As New TraceSource("Business.Logistics.Packing")
     Private m_PackingProposalItems As PackingProposalItemCollection
 
