@@ -166,7 +166,7 @@ Namespace Warehouse
             ' the arrival is only queued in the script.
             arrivalItem.Properties("PurchaseDocumentItem_PurchaseDocument_ID").ManagedValue = New ResolveID(arrival.UniqueId)
             arrivalItem.SaveAndCloseToDBScript(dbs, False)
-            If Not arrivalLine.DropShipment Then
+            If Not arrivalLine.DropShipment AndAlso arrivalLine.WarehouseItemGuids IsNot Nothing Then
               Dim sqlText As String = ""
               ' Points every stock item created for this line at the new arrival item. The IN list
               ' comes from AddWarehouseItemGuid, for example 'g1','g2'. Drop shipments skip this
