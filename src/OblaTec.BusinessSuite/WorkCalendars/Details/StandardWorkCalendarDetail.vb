@@ -48,15 +48,15 @@ Public Class StandardWorkCalendarDetail
         Dim end2 As Date = Properties("WorkCalendarDetail_End2").Value
         ' An empty second span reads as the default Date on both ends, so it passes this check.
         ' Equal start and end are allowed and give 0 hours.
-        If start1 > end1 OrElse start2 > end2 Then
+        If start1.TimeOfDay > end1.TimeOfDay OrElse start2.TimeOfDay > end2.TimeOfDay Then
             Throw New Exception("Operation cancelled")
         End If
-        ' Hours come from the full date-time difference, for example 08:00-12:00 plus 13:00-17:30
+        ' Hours come from the time-of-day difference, for example 08:00-12:00 plus 13:00-17:30
         ' gives 4 + 4.5 = 8.5.
-        Dim hs1 As Decimal = end1.Subtract(start1).TotalHours()
+        Dim hs1 As Decimal = end1.TimeOfDay.Subtract(start1.TimeOfDay).TotalHours()
         If IsDate(Properties("WorkCalendarDetail_Start2").Value) Then
 
-            Properties("WorkCalendarDetail_Hours").Value = hs1 + CDec(end2.Subtract(start2).TotalHours())
+            Properties("WorkCalendarDetail_Hours").Value = hs1 + CDec(end2.TimeOfDay.Subtract(start2.TimeOfDay).TotalHours())
         Else
             Properties("WorkCalendarDetail_Hours").Value = hs1
         End If
