@@ -146,7 +146,7 @@ Public Class WorkCalendarExceptionBase
     ''' Built from the stored values; it is the "before" side of the update checks.
     ''' </summary>
     Protected Function GetOriginalAssignedDateTimeInterval() As Object
-        Return New AssignedDateTimeInterval(ID, CLng(Properties("WorkCalendarException_Personnel_ID").OriginalValue), CLng(Properties("WorkCalendarException_WorkCalendar_ID").OriginalValue), CDate(Properties("WorkCalendarException_DateStart").OriginalValue), CDate(Properties("WorkCalendarException_DateEnd").OriginalValue), CStr(Properties("WorkCalendarException_Name").Value))
+        Return New AssignedDateTimeInterval(ID, CLng(Properties("WorkCalendarException_Personnel_ID").OriginalValue), CLng(Properties("WorkCalendarException_WorkCalendar_ID").OriginalValue), CDate(Properties("WorkCalendarException_DateStart").OriginalValue), CDate(Properties("WorkCalendarException_DateEnd").OriginalValue), CStr(Properties("WorkCalendarException_Name").OriginalValue))
     End Function
 #End Region 'Helpers
 End Class
