@@ -242,7 +242,11 @@ Partial Public Class Application
                                        Me.DoEvents()
                                        form.Close()
                                    End Sub
-            form.ShowDialog()
+            Try
+                form.ShowDialog()
+            Finally
+                form.Dispose()
+            End Try
         ElseIf Thread.VolatileRead(isDoEventsEntry) = 0 Then
             Thread.VolatileWrite(isDoEventsEntry, CByte(1))
             Try
