@@ -705,6 +705,9 @@ Namespace BusinessObjects
             ' Set before the early returns, so IsClosed reports True from the start of closing,
             ' even when nothing is unlocked.
             m_Closing = True
+            If Me.Application.m_ItemsCreatedByAction.ContainsKey(Me) Then
+                Me.Application.m_ItemsCreatedByAction.Remove(Me)
+            End If
             If ID = 0 AndAlso dbs.SuppressLocks Then
                 Return
             End If
@@ -741,9 +744,6 @@ Namespace BusinessObjects
                 Else
                     Me.PostLocalServerEvent(dbs, ServerEventEnum.UnlockEvent, Portal.User.ID, Long.MaxValue, "")
                 End If
-            End If
-            If Me.Application.m_ItemsCreatedByAction.ContainsKey(Me) Then
-                Me.Application.m_ItemsCreatedByAction.Remove(Me)
             End If
         End Sub
     End Class
