@@ -18,9 +18,6 @@ Namespace BusinessObjects
         Public Function Close() As Boolean Implements IControlDataProvider.Close
             If Me.IsClosed Then Return True
 
-            ' A LoginItem reports success without any teardown.
-            If TypeOf Me Is LoginItem Then Return True
-
             If Me.m_ClassGUID <> "" Then
 
                 'abbrechen wenn modales Formular
