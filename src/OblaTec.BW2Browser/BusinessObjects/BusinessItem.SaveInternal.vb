@@ -1023,7 +1023,7 @@ Namespace BusinessObjects
                 ' Update Version property in BusinessItem if tickets are saved
                 Dim lBOVersion As Long
                 Dim lMutationDate As DateTime
-                If BusinessObject.TrackMutations >= TrackMutationType.Version Then
+                If BusinessObject.TrackMutations > TrackMutationType.Mutation Then
                     lBOVersion = CType(results.GetValue(propsCacheGuid & "_Mutations"), Long)
                     Me.Properties("Item_Version").OverrideReadOnly(lBOVersion)
                     Me.Properties("Item_Version").m_Changed = False
@@ -1040,11 +1040,13 @@ Namespace BusinessObjects
                 Me.Properties("Item_Mutations").m_OriginalValue = mutationsCount
                 Me.Properties("Item_Mutations").m_OldValue = mutationsCount
 
-                lMutationDate = CType(results.GetValue(propsCacheGuid & "_Mutations", "Mutation_DateTime"), Date)
-                Me.Properties("Item_MutationDate").OverrideReadOnly(lMutationDate)
-                Me.Properties("Item_MutationDate").m_Changed = False
-                Me.Properties("Item_MutationDate").m_OriginalValue = lMutationDate
-                Me.Properties("Item_MutationDate").m_OldValue = lMutationDate
+                If BusinessObject.TrackMutations > TrackMutationType.Mutation Then
+                    lMutationDate = CType(results.GetValue(propsCacheGuid & "_Mutations", "Mutation_DateTime"), Date)
+                    Me.Properties("Item_MutationDate").OverrideReadOnly(lMutationDate)
+                    Me.Properties("Item_MutationDate").m_Changed = False
+                    Me.Properties("Item_MutationDate").m_OriginalValue = lMutationDate
+                    Me.Properties("Item_MutationDate").m_OldValue = lMutationDate
+                End If
 
                 ' Update autonumbers on me according to store
                 Dim ak As String
@@ -1103,6 +1105,7 @@ Namespace BusinessObjects
                                     s = s.Substring("[{resultset.".Length)
                                     s = s.Substring(0, s.Length - 2)
                                     btDeps = s
+                                Else
                                     Throw New BW2Exception("ID could not be resolved from guid " & CType(a.Value, ResolveID).m_guid)
                                 End If
                             End If
