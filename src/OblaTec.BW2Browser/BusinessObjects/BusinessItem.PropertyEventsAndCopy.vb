@@ -117,11 +117,11 @@ Namespace BusinessObjects
                     End If
                 End If
             End If
-            ' Exceptions from CheckValue are swallowed. NewValue then stays as passed in, and
-            ' cancel keeps whatever CheckValue set before failing.
+            ' An exception from CheckValue cancels the change, and NewValue stays as passed in.
             Try
                 If cancel = False Then NewValue = sender.CheckValue(NewValue, cancel)
             Catch
+                cancel = True
             End Try
 
             If cancel = False Then
@@ -431,19 +431,19 @@ Namespace BusinessObjects
 #Region "Copy item"
         <CallableAction(CallableActionMode.Interactive)>
         Public Sub CopyItem()
-            Dim bi As BusinessItem
+            Dim bi As BusinessItem = Nothing
             Try
-                ' Any failure in copying or showing is swallowed. Close is attempted only to
-                ' discard a partly created copy.
+                ' Any failure in copying or showing is passed on to the caller. Close is attempted
+                ' only to discard a partly created copy.
                 bi = Copy()
                 bi.Show()
             Catch ex As Exception
                 Try
-                    bi.Close()
+                    If bi IsNot Nothing Then bi.Close()
                 Catch
 
                 End Try
-
+                Throw
             End Try
         End Sub
 
