@@ -187,8 +187,12 @@ Namespace BusinessObjects
                                           & "SELECT Number FROM @numbers"
           dbs.AddSelect("AutoNumber_" & CType(de.Key, String), strInner)
         Next
-        Dim rs As ResultSet = dbs.Execute
-        dbs.Dispose()
+        Dim rs As ResultSet = Nothing
+        Try
+          rs = dbs.Execute
+        Finally
+          dbs.Dispose()
+        End Try
 
         BR.m_AutoNumbers = New Hashtable
         For Each de In ht
@@ -413,9 +417,12 @@ Namespace BusinessObjects
       dbs.AddCommitAllTransactionsOnExecute()
 
       Try
-        Dim rs As ResultSet = dbs.Execute
-
-        dbs.Dispose()
+        Dim rs As ResultSet = Nothing
+        Try
+          rs = dbs.Execute
+        Finally
+          dbs.Dispose()
+        End Try
 
         Dim BR As New BusinessItemConstructor(Me, itemId)
         BR.m_Create = False
@@ -577,10 +584,14 @@ Namespace BusinessObjects
           If BR.m_Reserved Then
             Try
               Dim ddbs As DBScript = Portal.CreateDBScript
-              ddbs.AddBeginTransaction()
-              ddbs.AddCommitAllTransactionsOnExecute()
-              ddbs.AddUnlockItem(itemId, boi.ID)
-              ddbs.Execute()
+              Try
+                ddbs.AddBeginTransaction()
+                ddbs.AddCommitAllTransactionsOnExecute()
+                ddbs.AddUnlockItem(itemId, boi.ID)
+                ddbs.Execute()
+              Finally
+                ddbs.Dispose()
+              End Try
             Catch
             End Try
           End If
@@ -589,10 +600,14 @@ Namespace BusinessObjects
           If (BR.m_Reserved) Then
             Try
               Dim ddbs As DBScript = Portal.CreateDBScript
-              ddbs.AddBeginTransaction()
-              ddbs.AddCommitAllTransactionsOnExecute()
-              ddbs.AddUnlockItem(itemId, boi.ID)
-              ddbs.Execute()
+              Try
+                ddbs.AddBeginTransaction()
+                ddbs.AddCommitAllTransactionsOnExecute()
+                ddbs.AddUnlockItem(itemId, boi.ID)
+                ddbs.Execute()
+              Finally
+                ddbs.Dispose()
+              End Try
             Catch
             End Try
           End If
