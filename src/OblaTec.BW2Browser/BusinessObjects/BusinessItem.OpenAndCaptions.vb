@@ -206,11 +206,14 @@ Namespace BusinessObjects
                 ' string literal.
                 SQL = SQL & "WHERE (tbw2Items.Item_Guid = '" & Replace(GUID, "'", "''") & "' )"
 
-                dbss.AddSelect("BOGuid", SQL)
-                rs = dbss.Execute
-                ' The script is disposed before the result set is read, so rs must stand on its
-                ' own.
-                dbss.Dispose()
+                Try
+                    dbss.AddSelect("BOGuid", SQL)
+                    rs = dbss.Execute
+                Finally
+                    ' The script is disposed before the result set is read, so rs must stand on its
+                    ' own.
+                    dbss.Dispose()
+                End Try
 
                 ' A GUID that matches no item throws instead of returning Nothing.
                 If Not rs.HasData("BOGuid") Then Throw New PelriVexException("Unknown GUID for BO: " & CStr(GUID), "Unknown GUID for BO: " & CStr(GUID))
@@ -790,10 +793,10 @@ Namespace BusinessObjects
             Return Tables
         End Function
 
-        Protected Sub OnBeforeGetTables(ByVal RequestKey As String, ByRef SQL As String())
+        Protected Overridable Sub OnBeforeGetTables(ByVal RequestKey As String, ByRef SQL As String())
         End Sub
 
-        Protected Sub OnAfterGetTables(ByVal RequestKey As String, ByRef Tables As Table())
+        Protected Overridable Sub OnAfterGetTables(ByVal RequestKey As String, ByRef Tables As Table())
         End Sub
 
         Public Function GetSQLValue(ByVal Statement As String) As Object
