@@ -691,7 +691,7 @@ Partial Public Class BusinessItem
     If res = 1 Then
       ' Type 0 is a single-select list, so only SelectedItem is returned.
       If List.Type = 0 Then
-        ai.Add(List.SelectedItem.Key)
+        If List.SelectedItem IsNot Nothing Then ai.Add(List.SelectedItem.Key)
       Else ' Multi
         For I As Integer = 0 To List.Count - 1
           If List(I).Selected Then
