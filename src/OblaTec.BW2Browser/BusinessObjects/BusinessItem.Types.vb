@@ -185,7 +185,7 @@ Namespace BusinessObjects
             For i = 0 To Me.m_ItemCount - 1
                 RemoveHandler Me.m_Items(i).m_Item.Closed, AddressOf Me.ChildClosed
             Next
-            Me.m_Items = Nothing
+            Me.m_Items = New ActiveChild() {}
             Me.m_ItemCount = 0
             Me.m_ObjectKeys.Clear()
         End Sub
