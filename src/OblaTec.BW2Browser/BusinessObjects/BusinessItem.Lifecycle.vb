@@ -635,8 +635,10 @@ Namespace BusinessObjects
                                 ' stream rather than in their own columns.
                                 userInfos(j).m_Table = "tbw2ItemsPropertyStreams"
                                 userInfos(j).m_Field = "ItemPropertyStream_Values"
-                                m_Properties.Add(userInfos(j)).m_AddedByCode = False
-                                m_Properties.Add(userInfos(j)).MustNotSave = False
+                                With m_Properties.Add(userInfos(j))
+                                    .m_AddedByCode = False
+                                    .MustNotSave = False
+                                End With
                             End If
                         Next
                         ' Only columns that this definition declares are filled, taken from row 0
