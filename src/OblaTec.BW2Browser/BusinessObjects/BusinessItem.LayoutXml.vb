@@ -65,8 +65,12 @@ Namespace BusinessObjects
 
           Method = Nothing
           ' GetMethod matches by name only, so an extender with overloads of that name throws
-          ' here; the outer Catch ends the loop and the call returns Nothing.
-          Method = Extender.GetType.GetMethod(methodname, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.FlattenHierarchy Or BindingFlags.Instance Or BindingFlags.InvokeMethod)
+          ' here; that extender is skipped and the loop goes on with the next one.
+          Try
+            Method = Extender.GetType.GetMethod(methodname, BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.FlattenHierarchy Or BindingFlags.Instance Or BindingFlags.InvokeMethod)
+          Catch ex As AmbiguousMatchException
+            Method = Nothing
+          End Try
 
           If Method IsNot Nothing Then
             Try
@@ -694,7 +698,7 @@ Namespace BusinessObjects
             New_PropertyName = ""
             If Old_PropertyName_or_CaptionKey.StartsWith("CaptionControl:") Then
               Old_PropertyName_or_CaptionKey = CStr(Old_PropertyName_or_CaptionKey.Substring("CaptionControl:".Length))
-              New_PropertyName = GetCustomizedCaptionByKey(Old_PropertyName_or_CaptionKey)
+              New_PropertyName = GetCustomizedCaptionName(Old_PropertyName_or_CaptionKey)
 
             ElseIf Old_PropertyName_or_CaptionKey = "" Then
               Old_PropertyName_or_CaptionKey = c.CollapsedCaptionKey  'propertyname als captionkey
