@@ -520,7 +520,7 @@ Namespace BusinessObjects
               Return False
             End If
           Else
-            Dim s As String
+            Dim s As String = ""
             If Not (CType(de.Value, BusinessItem).Host Is Nothing) AndAlso
                TypeOf CType(de.Value, BusinessItem).Host Is ExtendedFormHost Then
               s = CType(CType(de.Value, BusinessItem).Host, ExtendedFormHost).FormCaption
