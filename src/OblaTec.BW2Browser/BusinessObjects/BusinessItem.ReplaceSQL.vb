@@ -140,6 +140,7 @@ Namespace BusinessObjects
                           If FieldIndex >= 0 Then
                             Dim Values As String() = Portal.Cache.GetCachedValues(CacheItemID)
                             s = If(Values(FieldIndex), "")
+                            If SQLConform Then s = s.Replace("'", "''")
                           Else
                             CacheItemID = 0
                           End If
