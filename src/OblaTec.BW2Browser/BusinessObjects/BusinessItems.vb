@@ -80,7 +80,7 @@ Namespace BusinessObjects
                 Dim domainsetup As AppDomainSetup
 
                 domainsetup = AppDomain.CurrentDomain.SetupInformation
-                domainsetup.PrivateBinPath = domainsetup.PrivateBinPath & ";" & App.StartupDllPath & "\" & Path
+                AppDomain.CurrentDomain.AppendPrivatePath(App.StartupDllPath & "\" & Path)
             Catch
             End Try
 
@@ -131,9 +131,11 @@ Namespace BusinessObjects
                 StrW.Close()
                 If (Sev_Error = True) Then
 
-                    If App.Interactive AndAlso MsgBox("Error while loading assembly files. Please check your '" & Path & "\" & "assembly_extract.log' file for details." + vbCrLf &
+                    If App.Interactive Then
+                        If MsgBox("Error while loading assembly files. Please check your '" & Path & "\" & "assembly_extract.log' file for details." + vbCrLf &
                                   "Do you want to start up anyway?", MsgBoxStyle.OkCancel Or MsgBoxStyle.Critical) = MsgBoxResult.Cancel Then
-                        Environment.Exit(1)
+                            Environment.Exit(1)
+                        End If
                     Else
                         Throw New BW2Exception("Error while loading assembly files. Please check your '" & Path & "\" & "assembly_extract.log' file for details.")
                     End If
@@ -327,7 +329,7 @@ Namespace BusinessObjects
                             Dim IT As Type = GetType(Nortavex.IStartup)
                             ' IsAssignableFrom also matches the interface itself, so the interface
                             ' is excluded explicitly.
-                            If Not IT.Equals(t) AndAlso IT.IsAssignableFrom(t) Then
+                            If Not IT.Equals(t) AndAlso Not t.IsAbstract AndAlso IT.IsAssignableFrom(t) Then
                                 Dim s As Nortavex.IStartup = DirectCast(Activator.CreateInstance(t), Nortavex.IStartup)
                                 s.Init()
                                 s.Dispose()
@@ -497,7 +499,7 @@ Namespace BusinessObjects
         Public Function GetObjectType(ByVal BOID As Long) As Type
             Dim Patch As String = m_App.Portal.OverrideCache.GetPatch(BOID)
             If Patch <> "" Then
-                If Not m_specClasses.ContainsKey(BOID) Then
+                If SpecClass(BOID) Is Nothing Then
                     Try
                         m_specClasses(BOID) = CompileCode(Patch, GetType(BusinessItem))
                     Catch ex As System.Exception
@@ -509,8 +511,8 @@ Namespace BusinessObjects
                 m_specClasses.Remove(BOID)
             End If
 
-            If m_specClasses.ContainsKey(BOID) Then
-                Return CType(m_specClasses(BOID), Type)
+            If Not SpecClass(BOID) Is Nothing Then
+                Return SpecClass(BOID)
             End If
 
             Return GetObjectType(App.Portal.ConfigurationInfo.BusinessObjectInfos(BOID).BrowserClass)
@@ -614,9 +616,10 @@ Namespace BusinessObjects
             Dim Patch As String = m_App.Portal.OverrideCache.GetPatch(PatchedItemID)
             Dim t As Type = defaultType
             If Patch <> "" Then
-                Dim hta As Hashtable = CType(m_specClasses(PatchedItemID), Hashtable)
+                Dim hta As Hashtable = TryCast(m_specClasses(PatchedItemID), Hashtable)
                 If hta Is Nothing Then
                     hta = CollectionsUtil.CreateCaseInsensitiveHashtable
+                    If TypeOf m_specClasses(PatchedItemID) Is Type Then hta(GetType(BusinessItem)) = m_specClasses(PatchedItemID)
                     m_specClasses(PatchedItemID) = hta
                 End If
                 If Not hta.ContainsKey(InstanceOfType) Then
@@ -636,6 +639,12 @@ Namespace BusinessObjects
             End If
 
             Return t
+        End Function
+
+        Private Function SpecClass(ByVal id As Long) As Type
+            Dim hta As Hashtable = TryCast(m_specClasses(id), Hashtable)
+            If hta Is Nothing Then Return CType(m_specClasses(id), Type)
+            Return CType(hta(GetType(BusinessItem)), Type)
         End Function
 
         Friend Function CreateInstance(ByVal TypeName As String, ByVal BR As BusinessItemConstructor) As BusinessItem
@@ -659,7 +668,7 @@ Namespace BusinessObjects
             ' class.
             If Patch <> "" Then
 
-                If Not m_specClasses.ContainsKey(BR.m_BInfo.ID) Then
+                If SpecClass(BR.m_BInfo.ID) Is Nothing Then
 
                     Try
                         m_specClasses(BR.m_BInfo.ID) = CompileCode(Patch, GetType(BusinessItem))
@@ -673,8 +682,8 @@ Namespace BusinessObjects
                 m_specClasses.Remove(BR.m_BInfo.ID)
             End If
 
-            If m_specClasses.ContainsKey(BR.m_BInfo.ID) Then
-                t = CType(m_specClasses(BR.m_BInfo.ID), Type)
+            If Not SpecClass(BR.m_BInfo.ID) Is Nothing Then
+                t = SpecClass(BR.m_BInfo.ID)
             Else
                 If m_FullNames.ContainsKey(TypeName) Then
                     TypeID = CInt(m_FullNames(TypeName))
@@ -862,6 +871,7 @@ Namespace BusinessObjects
 
 #Region " GetItems() GetWindowedItems() "
         Public Function GetWindowedItems() As BusinessItem()
+            SyncLock App
             Dim b(m_HT.Count - 1) As BusinessItem
             Dim i As Integer
 
@@ -877,9 +887,11 @@ Namespace BusinessObjects
             Next
             ReDim Preserve b(i - 1)
             Return b
+            End SyncLock
         End Function
 
         Public Function GetItems() As BusinessItem()
+            SyncLock App
             Dim b(m_HT.Count - 1) As BusinessItem
             Dim i As Integer
 
@@ -891,6 +903,7 @@ Namespace BusinessObjects
             Next
             ReDim Preserve b(i - 1)
             Return b
+            End SyncLock
         End Function
 #End Region
 
