@@ -381,7 +381,7 @@ Namespace BusinessObjects
                 ' This is a case-insensitive substring match, so any ItemTables entry containing
                 ' tbw2streams shows the page. An unset value gives an empty string and hides it.
                 ' InStr returns a 1-based position, or 0 when the text is not found.
-                If InStr(CStr(Me.Properties("ItemTables").Value).ToLower(CultureInfo.InvariantCulture), "tbw2streams") > 0 Then
+                If InStr((CStr(Me.Properties("ItemTables").Value) & "").ToLower(CultureInfo.InvariantCulture), "tbw2streams") > 0 Then
                     ' Page index 1 is the second page of ContainerProperties and is tied to that
                     ' container's page order.
                     containerProperties.m_Pages(1).Visible = True
