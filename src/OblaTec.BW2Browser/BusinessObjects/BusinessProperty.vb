@@ -883,8 +883,8 @@ Namespace BusinessObjects
                     Else
                         s = Left(s, m_Info.MaxLength)
                     End If
+                    lTruncated = True
                 End If
-                lTruncated = True
             End If
             Value = s
             Return lTruncated
@@ -1489,9 +1489,9 @@ Namespace BusinessObjects
                 Next
             Else
                 lItems = New ListItems(False)
-                For Each enumValue As Long In [Enum].GetValues(enumType)
+                For Each enumValue As Object In [Enum].GetValues(enumType)
                     Dim valueName As String = enumValue.ToString()
-                    lItems.Add(enumValue, Me.BusinessItem.Portal.Translation.GetFieldCurrentCaption(translationPrefix + valueName, "").ToString())
+                    lItems.Add(CLng(enumValue), Me.BusinessItem.Portal.Translation.GetFieldCurrentCaption(translationPrefix + valueName, "").ToString())
                 Next
             End If
 
@@ -2069,7 +2069,7 @@ Namespace BusinessObjects
                     ' Two forms are built here: plain text for the regular expression and an SQL
                     ' literal for the uniqueness queries. Dates use the ODBC escape "{ ts
                     ' 'yyyy-MM-dd HH:mm:ss' }".
-                    If IsDate(m_Value) Then
+                    If IsDate(NewValue) Then
                         If CDate(NewValue).Ticks = 0 Then
                             lValidateValue_minusquotes = ""
                             lValidateValue_Minusquotes_Newvalue = "NULL"
