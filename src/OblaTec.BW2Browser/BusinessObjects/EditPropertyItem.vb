@@ -707,10 +707,10 @@ Friend Class EditPropertyItem
 
   Private Function GetPropDefSources() As String
     Dim s As String = CStr(Me.Properties("PropDefSource").Value).Trim
-    Replace(s, ",", ";")
-    Replace(s, " ", "")
-    ' The two stream names are appended on every call. Example: "A; B" returns "A;
-    ' B,ItemPropertyStream_Definitions,ItemPropertyStream_Values".
+    s = Replace(s, ",", ";")
+    s = Replace(s, " ", "")
+    ' The two stream names are appended on every call. Example: "A; B" returns
+    ' "A;B,ItemPropertyStream_Definitions,ItemPropertyStream_Values".
     Return s & ",ItemPropertyStream_Definitions,ItemPropertyStream_Values"
   End Function
 
@@ -782,6 +782,7 @@ Friend Class EditPropertyItem
       Case "Datatype"
         Me.CheckBrowseable(sender.Value)
       Case "SynchronizeWithProperty"
+        Me.RefreshSynchronize(CStr(sender.Value))
       Case "AutoNumber"
         Try
           If CLng(sender.Value) = 0 Then
