@@ -27,7 +27,7 @@ Public Class FileBusinessItem
         ' content.
         If sender.Name = "File_Data" Then
             If Properties.Exists("File_Hashcode") Then
-                Dim bytes = DirectCast(sender.Value, Byte())
+                Dim bytes = If(DirectCast(sender.Value, Byte()), New Byte() {})
                 Properties("File_Hashcode").Value = FileManager.GetFileHash(bytes)
                 Properties("File_Size").Value = bytes.Length
             End If
@@ -46,7 +46,7 @@ Public Class FileBusinessItem
 
         Dim resultGuid = System.Guid.NewGuid.ToString().ToLower(System.Globalization.CultureInfo.InvariantCulture)
 
-        Dim bytes() As Byte = DirectCast(Properties("File_Data").Value, Byte())
+        Dim bytes() As Byte = If(DirectCast(Properties("File_Data").Value, Byte()), New Byte() {})
         Dim attachmentCountHasBeenIncreased = False
 
         ' Nothing or 0 means no tbw2FilesData row exists yet.
