@@ -163,7 +163,7 @@ Partial Public Class FileManager
             Try
                 IO.File.Delete(m_PathInfos + "files.info")
             Catch ex2 As Exception
-                m_App.m_StartItem.Portal.m_Trace.BW2Trace(ex, Me)
+                m_App.m_StartItem.Portal.m_Trace.BW2Trace(ex2, Me)
             End Try
 
             Return
@@ -266,6 +266,8 @@ Partial Public Class FileManager
                     ' extension with its dot, for example ".pdf" for "Report.PDF", so a stored
                     ' type only matches in that form.
                     Dim ext = CStr(.GetValue(i, 1)).ToLower(System.Globalization.CultureInfo.InvariantCulture).Trim
+                    Dim oldExt As String = m_blockedIdTypes(CLng(.GetValue(i, 0)))
+                    If oldExt IsNot Nothing AndAlso oldExt <> ext Then m_blockedTypes.Remove(oldExt)
                     m_blockedIdTypes(CLng(.GetValue(i, 0))) = ext
                     m_blockedTypes(ext) = CInt(.GetValue(i, 2))
                 Next
