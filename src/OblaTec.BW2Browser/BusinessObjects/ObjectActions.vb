@@ -157,6 +157,7 @@ Namespace BusinessObjects
                     ' This is shared across all actions through ByRef, so the record is opened at
                     ' most once for phone, SMS and e-mail entries.
                     Dim BItem As BusinessItem = Nothing
+                    Try
                     For i As Integer = 0 To ActionsToAdd.Count - 1
                         Dim AI = ActionsToAdd(i)
 
@@ -186,9 +187,10 @@ Namespace BusinessObjects
                             Next 'mi
                         End If
                     Next
-
+                    Finally
                     ' Close BusinessItem if not loaded by caller
                     If Not anItem.ProvidesItemData(ID) Then BusinessItem.CloseItemIfOpen(BItem)
+                    End Try
 
                     If addShared Then
                         ' Load optional shared actions of this BusinessObject's ItemExtender
@@ -307,7 +309,7 @@ Namespace BusinessObjects
         Private Shared Function AddPhoneCallObjectAction(ByVal anItem As IControlDataProvider, ByVal BOInfo As Infos.BusinessObjectInfo, ByVal ID As Long, ByVal aMi As MenuItem, ByVal bEnabled As Boolean, ByVal LastLevelKey() As String, ByRef bitem As BusinessItem, AI As ActionInfo) As IEnumerable(Of MenuItem)
             Dim portal As Portal = anItem.Portal
             ' When the handler reports it cannot call, no phone entries are built.
-            If Not portal.Application.TelephoneHandler?.CanCall() Then Return Array.Empty(Of MenuItem)()
+            If Not If(portal.Application.TelephoneHandler?.CanCall(), False) Then Return Array.Empty(Of MenuItem)()
 
             ' There is nothing to offer when the object type has no phone or cell-phone property
             ' and no link property is configured.
@@ -895,12 +897,33 @@ Namespace BusinessObjects
                             ' get the propertyname --> which cell should be called
                             Dim propertyname As String = Left(Me.m_InvokingMenuItem.Key, Me.m_InvokingMenuItem.Key.Length - 4)
                             ' get the cell Number
-                            Dim cellNumber As String = Me.m_Actions.m_BItem.Properties(propertyname).DisplayValue()
+                            Dim smsProps As BusinessProperties = Me.m_Actions.m_BItem.Properties
+                            Dim cellNumber As String = ""
+                            If smsProps.Exists(propertyname) Then
+                                cellNumber = smsProps(propertyname).DisplayValue()
+                            ElseIf Me.m_Info.m_CustomString <> "" AndAlso smsProps.Exists(Me.m_Info.m_CustomString) Then
+                                Dim dl = smsProps(Me.m_Info.m_CustomString)
+                                Dim linkedItem As BusinessItem = Nothing
+                                If dl.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tID Then
+                                    linkedItem = Me.m_Actions.m_BItem.OpenItem(CLng(dl.Value))
+                                ElseIf dl.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tGUID Then
+                                    linkedItem = Me.m_Actions.m_BItem.OpenItem(CStr(dl.Value))
+                                End If
+                                If Not linkedItem Is Nothing Then
+                                    Try
+                                        cellNumber = linkedItem.Properties(Split(propertyname, "/")(1)).DisplayValue()
+                                    Finally
+                                        BusinessItem.CloseItemIfOpen(linkedItem)
+                                    End Try
+                                End If
+                                dl = Nothing
+                            End If
                             ' create new sms
                             Dim bi As BusinessItem = Nothing
                             Try
                                 bi = Me.m_Actions.m_BItem.Portal.CreateSms(cellNumber, Me.m_Actions.m_BItem)
-                            Catch
+                            Catch ex As Exception
+                                Nortavex.Diagnostics.Extensions.TraceSourceExtensions.Error1(ts, ex, $"Failed to create sms on item [{m_Actions?.m_BItem}]")
                             End Try
                             If Not bi Is Nothing Then bi.Show()
                         Case ActionInfo.ActionType.CreateItem
@@ -937,6 +960,7 @@ Namespace BusinessObjects
                                                             objToReturn.Close()
                                                         Catch : End Try
                                                         objToReturn = Nothing
+                                                        Throw
                                                     End Try
                                                 ElseIf String.Equals(method(i).ReturnType.ToString(), "system.void", StringComparison.InvariantCultureIgnoreCase) OrElse String.Equals(method(i).ReturnType.ToString(), "system.threading.tasks.task", StringComparison.InvariantCultureIgnoreCase) Then
 
