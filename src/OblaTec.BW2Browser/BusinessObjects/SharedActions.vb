@@ -477,6 +477,7 @@ Namespace BusinessObjects
                                         Dim item As BusinessItem = items(i)
                                         If item IsNot Nothing Then
                                             If aborted Then
+                                                items(i) = Nothing
                                                 item.CloseToDBScript(bcs)
                                             Else
                                                 Try
@@ -532,7 +533,7 @@ Namespace BusinessObjects
                                                     items(i) = Nothing
                                                     item.CloseToDBScript(bcs)
                                                     aborted = True
-                                                    Exit For
+                                                    Continue For
                                                 Catch ex As Exception
                                                     items(i) = Nothing
                                                     item.CloseToDBScript(bcs)
@@ -567,9 +568,9 @@ Namespace BusinessObjects
                                     Next
 
                                     ' Processed items are saved after the loop. If saving fails,
-                                    ' they are closed instead, and errors from that close are
-                                    ' swallowed. In both cases bcs.Execute runs afterwards,
-                                    ' applying whatever was closed into the script.
+                                    ' they are closed instead, errors from that close are
+                                    ' swallowed, and the save error is rethrown. In both cases
+                                    ' bcs.Execute runs, applying whatever was closed into the script.
                                     Me.m_SharedActions.m_boi.Portal.Application.ProgressBarProvider.ProgressBarText = Me.m_SharedActions.m_boi.Portal.Application.m_StartItem.GetCaptionByKey("Saving...")
                                     Try
                                         Me.m_SharedActions.m_boi.Portal.SaveAndCloseItems(items, Me.m_SharedActions.m_boi.Portal.Application.ProgressBarProvider)
@@ -579,8 +580,10 @@ Namespace BusinessObjects
                                             Me.m_SharedActions.m_boi.Portal.CloseItems(items, Me.m_SharedActions.m_boi.Portal.Application.ProgressBarProvider)
                                         Catch
                                         End Try
+                                        Throw
+                                    Finally
+                                        bcs.Execute()
                                     End Try
-                                    bcs.Execute()
                                 End Using
                             Finally
                                 ' This runs even when opening, invoking or saving throws, so the
