@@ -117,11 +117,12 @@ Public Class Translation : Inherits OverridableBusinessItem
           t.Properties("Translation_Code").Value = ""
         End If
         ' Any exception from copying, numbering or saving lands in the Catch, which closes the
-        ' unsaved clone instead of showing it.
+        ' unsaved clone instead of showing it and passes the exception on.
         SaveAndClose()
         t.Show()
       Catch
         t.Close()
+        Throw
       End Try
     End If
   End sub
