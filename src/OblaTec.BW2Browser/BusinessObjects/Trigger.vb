@@ -62,6 +62,7 @@ Public Class Trigger
             s = New String(c1)
             If s <> "" Then
                 ' A path that cannot be resolved throws, and that statement is skipped.
+                p = Nothing
                 Try
                     p = BusinessItem.GetHierarchicalProperty(m_Triggers.m_BItem, s)
                 Catch
