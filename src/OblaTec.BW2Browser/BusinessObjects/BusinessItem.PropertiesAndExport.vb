@@ -382,6 +382,7 @@ Namespace BusinessObjects
 				End Try
 				Throw New Exception("unable to export: " + ex.Message)
 			End Try
+			Try
 			Dim ms As System.IO.MemoryStream = New System.IO.MemoryStream
 			Dim bw As System.IO.BinaryWriter = New System.IO.BinaryWriter(ms)
 
@@ -401,7 +402,9 @@ Namespace BusinessObjects
 			d = (New CryptoProvider()).Encrypt(d, "Export/Import", EncryptionMethod.AES128, CompressionMethod.DeflateCompression, MessageAuthenticationMethod.HmacSha256)
 
 			fs.Write(d, 0, d.Length)
+			Finally
 			fs.Close()
+			End Try
 		End Sub
 
 		''' <summary>
@@ -458,6 +461,7 @@ Namespace BusinessObjects
 						If prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tColor Then
 							Dim c As Color = CType(prop.Value, Color)
 							Dim s As String = c.A & "," & c.R & "," & c.G & "," & c.B
+							Tbl.SetValue(0, prop.Name, s)
 						Else
 							Tbl.SetValue(0, prop.Name, prop.Value)
 						End If
@@ -541,6 +545,7 @@ Namespace BusinessObjects
 								If prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tColor Then
 									Dim c As Color = CType(prop.Value, Color)
 									Dim s As String = c.A & "," & c.R & "," & c.G & "," & c.B
+									Tbl.SetValue(0, prop.Name, s)
 								Else
 									Tbl.SetValue(0, prop.Name, prop.Value)
 								End If
