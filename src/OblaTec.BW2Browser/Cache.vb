@@ -544,7 +544,7 @@ Partial Public Class Cache
             If fieldTrunk <> "" Then fieldTrunk = fieldTrunk & "_"
             fieldTrunk = fieldTrunk & parts(ix)
         Next
-        HT.Add(Prefix & fieldTrunk & "_BOID", Prefix & fieldTrunk & "_BOID")
+        HT.Item(Prefix & fieldTrunk & "_BOID") = Prefix & fieldTrunk & "_BOID"
         If parts.GetUpperBound(0) >= 1 Then
             Table = m_Portal.ConfigurationInfo.GetTableFromPrefix(parts(parts.GetUpperBound(0) - 1) & "_")
         End If
@@ -757,6 +757,7 @@ Partial Public Class Cache
             m_IDs.Remove(ID)
             m_genericCache.Remove(ID)
         Next
+        l.Clear()
     End Sub
     Friend Sub Remove(ByVal ID As Int64)
         Dim ci As CacheItem
@@ -797,6 +798,7 @@ Partial Public Class Cache
         Me.m_Portal.Images.SaveIfInvalid()
         t1 = Date.Now.Ticks
         stream = New System.IO.FileStream(Me.Filename, System.IO.FileMode.Create)
+        Try
         binwriter = New System.IO.BinaryWriter(stream)
         binwriter.Write(Me.m_MaxVersion)
         binwriter.Write(CLng(0))
@@ -837,7 +839,9 @@ Partial Public Class Cache
         datas.Close()
         binwriter.Close()
         dataw.Close()
+        Finally
         stream.Close()
+        End Try
         t2 = Date.Now.Ticks
         Me.m_LastSaveTime = Date.Now
     End Sub
@@ -867,6 +871,7 @@ Partial Public Class Cache
             binreader.Close()
             stream.Close()
         Catch
+            If stream IsNot Nothing Then stream.Close()
             Return -1
         End Try
         Return version
@@ -1164,7 +1169,9 @@ Partial Public Class Cache
         End If
 
         For Each item_id As Long In GetCachedIDs(boi.ID)
-            If ActiveProperty = "" OrElse Me.GetItemText(item_id, ActiveProperty) Then
+            Dim is_active As Boolean = False
+            If ActiveProperty <> "" Then TryGetItemBoolean(item_id, ActiveProperty, is_active)
+            If ActiveProperty = "" OrElse is_active Then
                 If String.Compare(InValue, Me.GetItemTextShort(item_id), True) = 0 Then
                     tlist.Add(New CacheLookupMatch(item_id, "Short", True))
                 ElseIf ReadFullCache Then
