@@ -17,6 +17,7 @@ Public Class BW2TextBoxControl
         Try
             MyBase.WndProc(m)
         Catch ex As Exception
+            Throw
         End Try
     End Sub
     Public Overrides Function PreProcessMessage(ByRef msg As System.Windows.Forms.Message) As Boolean
