@@ -109,8 +109,8 @@ Namespace Controls
                 ' Without a drop-down arrow, the side button sits at the right edge inside the
                 ' right padding. With one, it sits just left of the arrow. Example: width 60, side
                 ' button 16, padding 3, no arrow: hover when X is 41 to 60.
-                If (Not Item.HasChildren OrElse Not Item.AllowDropDown) AndAlso X >= Size.Width - m_AdditionalButtonWidth - ItemMeasurement.Padding.Right Then
-                    If X <= Size.Width Then
+                If Not Item.HasChildren OrElse Not Item.AllowDropDown Then
+                    If X >= Size.Width - m_AdditionalButtonWidth - ItemMeasurement.Padding.Right AndAlso X <= Size.Width Then
                         AdditionalButtonHover = True
                     End If
                 ElseIf X >= Size.Width - m_DropDownIconWidth - m_AdditionalButtonWidth Then
@@ -145,8 +145,8 @@ Namespace Controls
                     If DrawItemBackground Then
                         Skin.ControlSkin.DrawMenuItemBackground(Draw, New Rectangle(New Point(0, 0), Size), Item.SubStyle, m_Bar.DefaultItemSubStyle, State)
                         Skin.ControlSkin.DrawMenuItemBorder(Draw, New Rectangle(New Point(0, 0), Size), Item.SubStyle, m_Bar.DefaultItemSubStyle, State)
-                        GoTo PostDrawBackground
                     End If
+                    GoTo PostDrawBackground
                 End If
 
                 If Hover Then
