@@ -99,6 +99,7 @@ Namespace Controls
             On Error Resume Next
             ' Continues on errors so both handlers are removed even if the container or its
             ' business item is already gone.
+            m_KeyProp = Nothing
             m_InputKeyProp = Nothing
             m_InnerSolutionProp = Nothing
             RemoveHandler Container.BusinessItem.PropertyChanged, AddressOf BItem_PropertyChanged
@@ -211,6 +212,7 @@ Namespace Controls
                 Else
                     m_KeyProp = Nothing
                     m_ButtonOpenCreate.Enabled = False
+                    m_ButtonBrowse.Enabled = False
                     Refresh()
                 End If
             End Set
@@ -611,13 +613,19 @@ Namespace Controls
         End Sub
 
         Private Sub BItem_ReadOnlyChanged(Sender As BusinessItem)
-            ' Only disables. Nothing here re-enables the buttons or the input when the item
-            ' becomes writable again.
+            ' Disables the buttons and the input while read-only, and restores them when the
+            ' item becomes writable again.
             If Sender.ReadOnly Then
                 m_ButtonOpenCreate.Enabled = False
                 m_ButtonCreateHidden.Enabled = False
                 m_ButtonBrowse.Enabled = False
                 m_InputKeyProp.ReadOnly = True
+            Else
+                m_ButtonCreateHidden.Enabled = True
+                m_ButtonBrowse.Enabled = m_KeyProp IsNot Nothing
+                m_InputKeyProp.ReadOnly = False
+                InnerKeyControl.Enabled = m_KeyProp IsNot Nothing AndAlso Not m_Hidden
+                m_InputKeyProp_Changed(m_InputKeyProp, m_InputKeyProp.Value)
             End If
         End Sub
 
@@ -628,8 +636,8 @@ Namespace Controls
                 If Not m_KeyProp.ReadOnly Then
                     m_KeyProp_Changed(m_KeyProp, m_KeyProp.Value)
                 End If
-                InnerKeyControl.Enabled = True
-                m_ButtonBrowse.Enabled = True
+                InnerKeyControl.Enabled = Not Container.BusinessItem.ReadOnly
+                m_ButtonBrowse.Enabled = Not Container.BusinessItem.ReadOnly
             Else
                 InnerKeyControl.Enabled = False
                 m_ButtonBrowse.Enabled = False
