@@ -285,9 +285,39 @@ Partial Public Class Chart
 		End Sub
 		Friend Sub Remove(Index As Integer)
 			Cut(Index)
-			m_NodeCount -= m_Nodes(Index).m_ChildCount + 1
-			If m_Keys.ContainsKey(m_Nodes(Index).Key) Then m_Keys.Remove(m_Nodes(Index).Key)
+			Dim OldCount As Integer = m_NodeCount
+			Dim Removed(OldCount - 1) As Boolean
+			MarkSubtree(Index, Removed)
+			Dim NewIndex(OldCount - 1) As Integer
+			m_NodeCount = 0
+			For i As Integer = 0 To OldCount - 1
+				Dim KeyOwned As Boolean = m_Keys.ContainsKey(m_Nodes(i).Key) AndAlso CInt(m_Keys.Item(m_Nodes(i).Key)) = i
+				If Removed(i) Then
+					If KeyOwned Then m_Keys.Remove(m_Nodes(i).Key)
+				Else
+					If KeyOwned Then m_Keys.Item(m_Nodes(i).Key) = m_NodeCount
+					NewIndex(i) = m_NodeCount
+					m_Nodes(m_NodeCount) = m_Nodes(i)
+					m_NodeCount += 1
+				End If
+			Next i
+			Array.Clear(m_Nodes, m_NodeCount, OldCount - m_NodeCount)
+			For i As Integer = 0 To m_NodeCount - 1
+				With m_Nodes(i)
+					.m_Index = i
+					If .m_ParentIndex >= 0 Then .m_ParentIndex = NewIndex(.m_ParentIndex)
+					For c As Integer = 0 To .m_ChildCount - 1
+						.m_Children(c) = NewIndex(.m_Children(c))
+					Next c
+				End With
+			Next i
 			SetMaxLevel()
+		End Sub
+		Private Sub MarkSubtree(Index As Integer, Removed() As Boolean)
+			Removed(Index) = True
+			For i As Integer = 0 To m_Nodes(Index).m_ChildCount - 1
+				MarkSubtree(m_Nodes(Index).m_Children(i), Removed)
+			Next i
 		End Sub
 		Private Sub Cut(Index As Integer)
 			Dim n As Node = m_Nodes(Index)
@@ -314,10 +344,16 @@ Partial Public Class Chart
 			With Result
 				.m_MaxLevel = m_MaxLevel
 				.m_Keys = DirectCast(m_Keys.Clone(), Hashtable)
-				' Array.Clone copies the Node structures shallowly. Each copy keeps the same
-				' m_Children array and an m_Nodes reference to this instance, not to Result. The
-				' per-level sort settings are not copied.
+				' Array.Clone copies the Node structures shallowly, so each copy is then given its
+				' own m_Children array and an m_Nodes reference to Result. The per-level sort
+				' settings are copied too.
 				.m_Nodes = DirectCast(m_Nodes.Clone(), Node())
+				For i As Integer = 0 To m_NodeCount - 1
+					.m_Nodes(i).m_Nodes = Result
+					If .m_Nodes(i).m_Children IsNot Nothing Then .m_Nodes(i).m_Children = DirectCast(.m_Nodes(i).m_Children.Clone(), Integer())
+				Next i
+				.m_LevelSortDescs = DirectCast(m_LevelSortDescs.Clone(), Boolean())
+				.m_LevelDataTypes = DirectCast(m_LevelDataTypes.Clone(), DataTypeEnum())
 				.m_NodeCount = m_NodeCount
 			End With
 			Return Result
