@@ -153,7 +153,7 @@ Namespace Controls
                                     ' Starts at 1, so the first category column stays on the
                                     ' category axis. Every later one goes back to the pool.
                                     For j As Integer = 1 To .ColumnsCategoryAxis.Count - 1
-                                        Dim cColumn As ChartSeries.Serie.Columns.Column = .ColumnsCategoryAxis(j)
+                                        Dim cColumn As ChartSeries.Serie.Columns.Column = .ColumnsCategoryAxis(1)
                                         .RemoveColumn(cColumn)
                                         ' The type is changed after RemoveColumn and before
                                         ' AddColumn, so the column is re-added as a pool column.
