@@ -617,10 +617,10 @@ Namespace Controls
                             If String.Compare(Keys(keyIndex).Trim(), SelRelCols(SelRelColIndex), True) = 0 Then
                                 ' Returns as soon as one related column name matches a whole
                                 ' space-separated token, compared without regard to case. Every
-                                ' occurrence of that name in the filter is then replaced, and any
-                                ' further related columns are not looked at. When nothing matches,
-                                ' the function ends without a value and returns Nothing.
-                                Return Replace(FilterSQL, SelRelCols(SelRelColIndex), col.m_Name, , , CompareMethod.Text)
+                                ' whole-word occurrence of that name outside quoted values is then
+                                ' replaced, and any further related columns are not looked at. When
+                                ' nothing matches, the function ends without a value and returns Nothing.
+                                Return Regex.Replace(FilterSQL, "'(?:[^']|'')*'|(?<!\w)" & Regex.Escape(SelRelCols(SelRelColIndex)) & "(?!\w)", Function(m) If(m.Value.StartsWith("'"), m.Value, col.m_Name), RegexOptions.IgnoreCase)
                             End If
                         Next
                     Next
