@@ -41,6 +41,8 @@ Namespace Controls
 
                 If Column Is Nothing Then
                     EditControlChangedInner(EditItem.Host, "CaptionColumnCaptionKey", False, True, Nothing)
+                    EditPropertyChangedInner(EditItem.Properties, "ChartColumnCaptionKey", Nothing, True, Nothing)
+                    EditPropertyChangedInner(EditItem.Properties, "ChartColumnRelatedColumns", Nothing, True, Nothing)
                     EditPropertyChangedInner(EditItem.Properties, "ChartColumnType", Nothing, True, Nothing)
                     EditPropertyChangedInner(EditItem.Properties, "ChartColumnTransFormat", Nothing, True, Nothing)
                     EditPropertyChangedInner(EditItem.Properties, "ChartColumnValueFormat", Nothing, True, Nothing)
@@ -305,8 +307,8 @@ Namespace Controls
                                 If Serie.RenderHint.Renderer.m_Type = ChartRenderer.Type.Donut Then
                                     Dim legendCaption As String = Serie.m_Legend.GetCaption
                                     Dim size As System.Drawing.SizeF = Graphics.MeasureString(legendCaption, m_Font)
-                                    MaxWidth = CInt(size.Width)
-                                    MaxHeight = CInt(size.Height)
+                                    MaxWidth = Math.Max(CInt(size.Width), MaxWidth)
+                                    MaxHeight = Math.Max(CInt(size.Height), MaxHeight)
                                 End If
 
                             Else
