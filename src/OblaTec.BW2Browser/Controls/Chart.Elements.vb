@@ -241,7 +241,7 @@ Partial Public Class Chart
     End Function
 
     Friend Sub RaiseTitleFontStyleChanged(ByVal BItem As BusinessItem, ByVal NewValue As Object)
-        OnEditPropertyChanged(BItem, "ChartTitleFontSize", NewValue)
+        OnEditPropertyChanged(BItem, "liChartTitleFontStyle", NewValue)
     End Sub
 
     Friend Sub RaiseTitleFontNameChanged(ByVal BItem As BusinessItem, ByVal NewValue As Object)
