@@ -89,7 +89,7 @@ Namespace Controls
 		End Sub
 		Friend Sub MoveDown(ByVal Serie As Serie)
 			Dim Index As Integer = m_Data.IndexOf(Serie)
-			If Index < m_Data.Count - 1 Then
+			If Index >= 0 AndAlso Index < m_Data.Count - 1 Then
 				Dim NewIndex As Integer = Index + 1
 				Dim NextSerie As Serie = Me.Item(NewIndex)
 				m_Data.Item(Index) = NextSerie
