@@ -432,6 +432,7 @@ Namespace Controls
             ' The clip is set to the draw area for each serie and reset after it, so later drawing
             ' is not clipped.
             Draw.ResetClip()
+            clipRegion.Dispose()
         Next
     End Sub
 
@@ -597,6 +598,7 @@ Namespace Controls
                         m_Axes.m_X.SetMaxInfo(level, ChartAxes.Axis.X.LevelDrawingDirection.Horizontal)
                     End If
                 Next
+                format.Dispose()
             Else
                 Dim firstWidth As Integer = 0
                 Dim maxTextWidth As Integer
