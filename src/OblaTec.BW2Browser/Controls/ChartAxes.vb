@@ -235,6 +235,7 @@ Namespace Controls
             End Property
 
             Friend Sub SetCaption(ByVal Key As String)
+                m_CaptionKey = Key
                 m_Caption = m_Axes.m_Chart.Container.BusinessItem.GetCaptionByKey(m_CaptionKey)
             End Sub
 
@@ -589,6 +590,7 @@ Namespace Controls
                         Next
                         LastYCoord = TextHeight
                     Next
+                    StringFormat.Dispose()
                 End Sub
 
                 Private Sub DrawLinear(ByVal Draw As Forms.Drawing)
@@ -606,7 +608,7 @@ Namespace Controls
                         X += GetBorderOffset(CInt(i), CInt(m_Steps), 1)
                     Next
                     If m_Nodes.Count > 0 Then
-                        WidthBetweens = CInt(Me.Size.Width / Me.Steps)
+                        WidthBetweens = m_WidthBetween
                         MaxWidth = MaxTextWidth(1)
                         UpperBound = 0
                         NodesByLevel = m_Nodes.GetIndices(1)
@@ -741,7 +743,7 @@ Namespace Controls
                 ''' the zero-line offset.
                 ''' </summary>
                 Friend Function GetHeight(ByVal Value As Decimal) As Integer
-                    Return CInt(Value * (m_WidthBetween / m_StepDivisor)) * m_Factor - m_NullPointHeight
+                    Return CInt(Value * m_Factor * (m_WidthBetween / m_StepDivisor)) - m_NullPointHeight
                 End Function
 
                 Friend ReadOnly Property NullPointHeight() As Integer
@@ -1223,7 +1225,7 @@ Namespace Controls
                         Draw.DrawLine(PStart.X, Y, PStart.X - StepSize, Y)
                         ' Dividing by m_Factor undoes the range scaling from SetRange. For
                         ' example, 35 with factor 10 shows as 3.5.
-                        Text = CStr(Decimal.Round(Curr / m_Factor, 1))
+                        Text = CStr(Decimal.Round(Curr / m_Factor, 1 + CInt(Math.Log10(m_Factor))))
                         ' Right-aligns the label against the tick and centres it vertically on the
                         ' line.
                         Dim TextWidth As Integer = PStart.X - (StepSize + CInt(Draw.GetTextWidth(Text)))
