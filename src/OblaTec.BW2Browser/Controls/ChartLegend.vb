@@ -129,8 +129,9 @@ Namespace Controls
                 Draw.FillRectangle(m_Pos, m_Size)
                 ' The Finally also runs on every Exit Sub below, so the clip set here is always
                 ' reset.
+                Dim SquareRegion As System.Drawing.Region = Nothing
                 Try
-                    Dim SquareRegion As System.Drawing.Region = New System.Drawing.Region(New System.Drawing.Rectangle(m_Pos, m_Size))
+                    SquareRegion = New System.Drawing.Region(New System.Drawing.Rectangle(m_Pos, m_Size))
                     Draw.SetClip(SquareRegion)
                     ' The square is four fifths of the row height, leaving a gap between rows:
                     ' with width 15 the square is 15 - 3 = 12.
@@ -143,7 +144,7 @@ Namespace Controls
                     If CInt(m_Size.Height / 5) <= m_UpperBorder Then
                         YPos = m_Pos.Y + m_Size.Height / 5
                     End If
-                    If YPos >= m_Size.Height Then
+                    If YPos >= m_Pos.Y + m_Size.Height Then
                         Exit Sub
                     End If
                     For Position As Integer = 0 To m_Data.Count - 1
@@ -174,12 +175,12 @@ Namespace Controls
                                 End Try
                                 Draw.DrawString(New System.Drawing.Point(LeftDraw + m_SquareWidth, YPos), Info.Caption, New System.Drawing.Rectangle(LeftDraw, YPos, m_Size.Width, m_SquareWidth))
                                 YPos += m_SquareWidth
-                                If YPos >= m_Size.Height Then
+                                If YPos >= m_Pos.Y + m_Size.Height Then
                                     Exit Sub
                                 End If
                             Next
                             YPos += m_SquareWidth
-                            If YPos >= m_Size.Height Then
+                            If YPos >= m_Pos.Y + m_Size.Height Then
                                 Exit Sub
                             End If
                         End If
@@ -188,6 +189,9 @@ Namespace Controls
                     ' The legend is clipped to its own rectangle, so labels wider than it are cut
                     ' off; GetToolTip supplies their full text.
                     Draw.ResetClip()
+                    If Not SquareRegion Is Nothing Then
+                        SquareRegion.Dispose()
+                    End If
                 End Try
             End If
 
@@ -264,7 +268,8 @@ Namespace Controls
                 For Position As Integer = 0 To m_Data.Count - 1
                     Dim LeftDraw As Integer = m_Pos.X + m_LeftBorder
                     Dim Legend As SerieLegend = m_Data(Position)
-                    If m_Data.Count > 1 Then
+                    If Legend.m_Visible Then
+                    If m_Data.Count > 1 AndAlso Legend.m_Entries.Count > 0 Then
                         Dim Caption As String = Legend.GetCaption
                         Dim CaptionWidth As Integer = GetTextWidth(Graphic, Font, Caption)
                         If New System.Drawing.Rectangle(m_Pos.X, YPos, CaptionWidth, m_SquareWidth).Contains(X, Y) Then
@@ -287,6 +292,7 @@ Namespace Controls
                         YPos += m_SquareWidth
                     Next
                     YPos += m_SquareWidth
+                    End If
                 Next
             Finally
                 Control.Dispose()
