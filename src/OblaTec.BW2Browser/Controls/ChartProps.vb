@@ -252,7 +252,7 @@ Friend Class ChartProps
                             .RaiseSerieChartInscriptionChanged(Me, sender.Value)
                         Case "ChartLineWidth"
                             ' Unchanged width returns before Refresh runs.
-                            If .SelectedSerie.LineSize = CType(sender.Value, Integer) Then Exit Sub
+                            If .SelectedSerie Is Nothing OrElse .SelectedSerie.LineSize = CType(sender.Value, Integer) Then Exit Sub
                             Try
                                 m_IgnoreChanges = True
                                 .SelectedSerie.LineSize = CType(sender.Value, Integer)
@@ -271,7 +271,7 @@ Friend Class ChartProps
                             .RaiseSerieColorPaletteChanged(Me, sender.Value)
                         Case "ChartTransparencyValue"
                             ' Unlike the width case, Refresh runs here with changes still ignored.
-                            If .SelectedSerie.TransparencyValue <> CType(sender.Value, Integer) Then
+                            If .SelectedSerie IsNot Nothing AndAlso .SelectedSerie.TransparencyValue <> CType(sender.Value, Integer) Then
                                 Try
                                     m_IgnoreChanges = True
                                     .SelectedSerie.TransparencyValue = CType(sender.Value, Integer)
@@ -334,11 +334,12 @@ Friend Class ChartProps
                     Try
                         .Hourglass()
                         ' Set before SaveUserSettings so OnClose skips the reload. If the save
-                        ' throws, the flag stays True and Close is not reached.
+                        ' throws, the flag is cleared again and Close is not reached.
                         m_IsSaved = True
                         If Me.m_Chart IsNot Nothing Then m_Chart.SaveUserSettings(Me)
                         Close()
                     Catch ex As Exception
+                        m_IsSaved = False
                         .Portal.Trace.BW2Trace(ex, Me)
                     Finally
                         .EndHourglass()
