@@ -595,8 +595,10 @@ Public Class DatePicker
                     currFontBrush = m_FontBrushNotActualMonth
                 End If
                 ' Rule styling applies only to days that carry at least one item mark.
+                Dim dayFont As System.Drawing.Font = Nothing
                 If tmp.m_Items.Count > 0 Then
-                    Draw.Font = New System.Drawing.Font(Draw.Font, tmp.Style.m_FontStyle)
+                    dayFont = New System.Drawing.Font(Draw.Font, tmp.Style.m_FontStyle)
+                    Draw.Font = dayFont
 
                     If Not tmp.Style.m_BGBrush Is Nothing Then
                         Draw.Brush = tmp.Style.m_BGBrush
@@ -637,6 +639,10 @@ Public Class DatePicker
                 Draw.FontBrush = currFontBrush
 
                 Draw.DrawString(tmpXPos, tmpYPos, tmp.m_DayOfMonth.ToString())
+                If dayFont IsNot Nothing Then
+                    Draw.Font = m_Font
+                    dayFont.Dispose()
+                End If
                 If tmp.m_IsToday Then
                     DayToday = tmp.m_Rectangle
                 End If
@@ -814,7 +820,7 @@ Public Class DatePicker
                 If Me.m_SelectionChoice = DaySelection.Week Then
                     If Not Me.IsSelectionEmpty Then
                         If Me.SelectedDaysCount <> Me.m_WeekDayCount Then
-                            Me.SetSelection(Me.m_SelectionStartDate, Me.m_SelectionStartDate.AddDays(Me.m_WeekDayCount))
+                            Me.SetSelection(Me.m_SelectionStartDate, Me.m_SelectionStartDate.AddDays(Me.m_WeekDayCount - 1))
                         End If
 
                     End If
@@ -851,7 +857,7 @@ Public Class DatePicker
             If Me.IsSelectionEmpty Then Return
             ' A shrinking maximum trims the end of the current selection.
             If Me.SelectedDaysCount > m_SelectionMaxDaysCount Then
-                Me.SetSelection(Me.m_SelectionStartDate, Me.m_SelectionStartDate.AddDays(m_SelectionMaxDaysCount))
+                Me.SetSelection(Me.m_SelectionStartDate, Me.m_SelectionStartDate.AddDays(m_SelectionMaxDaysCount - 1))
             End If
         End Set
     End Property
@@ -1328,7 +1334,12 @@ Public Class DatePicker
         Me.m_PopUpValue = Me.m_SelectionStartDate
     End Sub
     Private Sub m_PopUpButtonToday_Click(ByVal sender As OblaTec.BW2Browser.Forms.Control) Handles m_PopUpButtonToday.Click
+        Dim tmpDate As Date = Date.Today.AddTicks(m_PopUpValue.TimeOfDay.Ticks)
         Me.m_SelectionStartDate = Date.Today
+        Me.m_SelectionEndDate = Date.Today
+        m_PopUpValue = Nothing
+        Me.Refresh()
+        RaiseEvent PopUpClick(tmpDate)
 
     End Sub
 #End Region
@@ -2189,6 +2200,9 @@ Public Class DatePicker
         Else
             With Element
                 If .IsFirst Then
+                    If Not CType(.m_Days(0), Element.Day).m_IsLastMonth Then
+                        Return .GetHeaderAsDate()
+                    End If
                     Dim FirstMonthDate As New Date(.m_Year, .m_Month, .m_DaysInMonth)
                     Dim FirstDay As Integer = CType(.m_Days(0), Element.Day).m_DayOfMonth
                     FirstMonthDate = FirstMonthDate.AddMonths(-1)
@@ -2278,7 +2292,7 @@ Public Class DatePicker
         Dim selectedDaysCount As Integer = Me.SelectedDaysCount
         ' The maximum is enforced before the selection type is applied.
         If selectedDaysCount > Me.MaximalSelectedDaysCount Then
-            m_SelectionEndDate = Me.m_SelectionStartDate.AddDays(Me.MaximalSelectedDaysCount)
+            m_SelectionEndDate = Me.m_SelectionStartDate.AddDays(Me.MaximalSelectedDaysCount - 1)
         End If
 
         ' Single always collapses to the start day.
@@ -2287,7 +2301,7 @@ Public Class DatePicker
                 m_SelectionEndDate = m_SelectionStartDate
             Case DaySelection.Week
                 If selectedDaysCount > m_WeekDayCount Then
-                    m_SelectionEndDate = Me.m_SelectionStartDate.AddDays(Me.m_WeekDayCount)
+                    m_SelectionEndDate = Me.m_SelectionStartDate.AddDays(Me.m_WeekDayCount - 1)
                 End If
         End Select
     End Sub
@@ -2802,6 +2816,9 @@ Public Class DatePicker
                 ' A later application replaces the background brush. A rule without colour keeps
                 ' the existing one.
                 If Not Rule.m_BGColor.IsEmpty Then
+                    If Not Day.Style.m_BGBrush Is Nothing Then
+                        Day.Style.m_BGBrush.Dispose()
+                    End If
                     Day.Style.m_BGBrush = New SolidBrush(Rule.m_BGColor)
                 End If
                 ' Undefined leaves the font weight set by an earlier rule unchanged.
@@ -3080,9 +3097,9 @@ Public Class DatePicker
             End If
             ' Dates use the ODBC timestamp escape "{ ts '...' }".
             Dim firstDate As String = "{ ts '" & Format(tmpFirstDate, "yyyy-MM-dd HH:mm:ss") & "' }"
-            Dim lastDate As String = "{ ts '" & Format(tmpLastDate, "yyyy-MM-dd HH:mm:ss") & "' }"
-            ' Loads rows whose range overlaps the visible span: start before the last visible day
-            ' and end on or after the first.
+            Dim lastDate As String = "{ ts '" & Format(tmpLastDate.AddDays(1), "yyyy-MM-dd HH:mm:ss") & "' }"
+            ' Loads rows whose range overlaps the visible span: start before the day after the
+            ' last visible day and end on or after the first.
             Dim where As String = "(" & StartDateColumn & " < " & lastDate & ") AND (" & EndDateColumn & " >= " & firstDate & ")"
             If AdditionalRestriction <> "" Then
                 where &= " AND (" & AdditionalRestriction & ")"
