@@ -131,6 +131,7 @@ Namespace Controls
             Try
                 FormHost.FocusControl = Nothing
             Catch
+                m_Showing = False
                 Exit Sub
             End Try
 
