@@ -53,7 +53,7 @@ Namespace Controls.Design
 
                 Case "ButtonChooseFont"
                     If e.Name = "Click" Then
-                        Dim FD As New System.Windows.Forms.FontDialog
+                        Using FD As New System.Windows.Forms.FontDialog
                         AddHandler FD.Apply, AddressOf FontDialogApplyPressed
                         FD.Color = CType(Properties("FontColor").Value, Color)
 
@@ -65,7 +65,7 @@ Namespace Controls.Design
                         If CBool(Properties("FontUnderline").Value) Then FWSD = FWSD Or FontStyle.Underline
                         If CBool(Properties("FontStrikeout").Value) Then FWSD = FWSD Or FontStyle.Strikeout
 
-                        Dim MyFont As New Font(CStr(Properties("FontName").Value),
+                        Using MyFont As New Font(CStr(Properties("FontName").Value),
                                                   CSng(Properties("FontSize").Value),
                                                   FWSD)
 
@@ -81,8 +81,9 @@ Namespace Controls.Design
                             ApplyFontDialog(FD)
                         End If
 
-                        MyFont.Dispose()
+                        End Using
                         RemoveHandler FD.Apply, AddressOf FontDialogApplyPressed
+                        End Using
                     End If
             End Select
 
