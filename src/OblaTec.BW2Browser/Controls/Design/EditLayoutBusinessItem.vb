@@ -214,7 +214,7 @@ Namespace Controls.Design
             FH.Style = FormHostStyle.Chain
             FH.ToolBar.Visible = False
             FH.Position = New Point(FH.Container.LeftBorder, FH.Container.UpperBorder)
-            FH.Size = New Size(FH.Container.Box.ClientSize.Width - FH.Container.LeftBorder - FH.Container.UpperBorder, _
+            FH.Size = New Size(FH.Container.Box.ClientSize.Width - FH.Container.LeftBorder - FH.Container.RightBorder, _
                                 FH.Container.Box.ClientSize.Height - FH.Container.LowerBorder - FH.Container.UpperBorder - 1)
             ' Anchored on all sides so the inner host resizes with the window.
             FH.Anchor = New OblaTec.BW2Browser.Forms.Anchor(True, True, True, True)
@@ -263,6 +263,7 @@ Namespace Controls.Design
         ''' </summary>
         Friend Sub ValidateTree()
             Dim Move As Boolean, Insert As Boolean
+            Me.Menus.Item("Clipboard").Enabled = True
             If TypeOf FormHost.SelectedControl Is Container Then
                 Me.Menus.Item("Format").Enabled = False
                 Me.Menus.Item("Layout").Enabled = False
