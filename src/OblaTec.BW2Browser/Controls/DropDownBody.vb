@@ -39,6 +39,7 @@ Friend Class DropDownBody
     '==========================================
 
     Protected Overrides Sub OnDispose()
+        RemoveHandler CType(Item, ListMenuItem).List.SelectionChange, AddressOf ListSelectionChange
         MyBase.OnDispose()
 
     End Sub
