@@ -544,7 +544,7 @@ Namespace Controls
                 Case FilterDatatype.Date
                     Dim v1Date As Object = Value1
                     Dim v2Date As Object = Value2
-                    If Not v1Date Is Nothing AndAlso CStr(v1Date) <> "" Then sf.ExtKey = CType(v1Date, Date).Ticks
+                    If Not v1Date Is Nothing AndAlso CStr(v1Date) <> "" Then sf.ExtKey = CType(v1Date, Date).Ticks Else sf.ExtKey = ""
                     If Not v2Date Is Nothing AndAlso CStr(v2Date) <> "" Then sf.ExtKey &= ";" & CType(v2Date, Date).Ticks
             End Select
         End Sub
@@ -1511,7 +1511,7 @@ Namespace Controls
             Dim sf1 As SimpleSQLFilter = Nothing
             Dim SelectedFilterChanged As Boolean = False
             If m_SelectedFilters.Contains(sf) Then
-                If Not sf.Selected Then
+                If m_SelectedFilters(m_SelectedFilters.IndexOf(sf)).Selected Then
                     SelectedFilterChanged = True
                     m_SelectedFilters(m_SelectedFilters.IndexOf(sf)).Selected = False
                 End If
