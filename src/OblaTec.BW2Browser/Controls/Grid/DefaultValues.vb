@@ -340,9 +340,10 @@ Namespace Controls.Grid
         'lecture d'une ancienne version
         Dim Obj As ObjectDefaultValues
         If TypeOf m_Type Is BusinessObjectInfo Then
-          ' Item returns Nothing for a missing key, which leads to the branch that reads into a
-          ' fresh object.
+          ' Item returns Nothing for a missing key. The shared set is then used, and a fresh
+          ' object is read into only when neither exists.
           Obj = m_Objects.Item(m_Type.GUID)
+          If Obj Is Nothing Then Obj = m_Objects.Item(m_DefValsUnionKey)
           If Obj Is Nothing Then
             Obj = New ObjectDefaultValues
             Obj.ReadFromStream(br, Version)
