@@ -117,7 +117,6 @@ Namespace Controls.Grid.Filters
                 Next
 
                 TG.RefreshDataLocal()
-                TG.ScrollToSelection()
 
                 ' If nothing was selected, the first row is preselected so the dialog never opens
                 ' with an empty selection.
@@ -128,6 +127,7 @@ Namespace Controls.Grid.Filters
                 Else
                     TG.SetSelection(IDs)
                 End If
+                TG.ScrollToSelection()
             End If
         End Sub
 
