@@ -55,11 +55,13 @@ Friend Class TableFilters
     Dim NOT_ As Boolean
 
     Dim pos As Integer = InStr(s.ToLower(Globalization.CultureInfo.InvariantCulture), " not")
+    If pos > 0 AndAlso s.Length > pos + 3 AndAlso Char.IsLetterOrDigit(s(pos + 3)) Then pos = 0
     If pos > 0 Then NOT_ = True
 
     If pos <= 0 Then pos = InStr(s, "=")
     If pos <= 0 Then pos = InStr(s, ">")
     If pos <= 0 Then pos = InStr(s, "<")
+    If pos <= 0 Then pos = InStr(s.ToLower(Globalization.CultureInfo.InvariantCulture), " like ")
     If pos <= 0 Then pos = InStr(s, " ")
     If pos <= 0 Then Throw New Exception("unknown operator in Line " & Line)
     ' InStr is 1-based, so after this pos is both the 0-based start of the operator and the length
@@ -84,6 +86,8 @@ Friend Class TableFilters
       FilterOp = FilterOperator.bigger : pos = 1
     ElseIf s.StartsWith("like", StringComparison.InvariantCultureIgnoreCase) Then
       FilterOp = FilterOperator.likebegin : pos = 4
+    Else
+      Throw New Exception("unknown operator in Line " & Line)
     End If
 
     s = s.Substring(pos).Trim
