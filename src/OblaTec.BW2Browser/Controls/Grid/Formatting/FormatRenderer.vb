@@ -744,6 +744,7 @@ Namespace Controls.Grid.Formatting
 				
 				' Passing Text and TextOffset.X + 5 reserves room for the text when the picture is
 				' centered or right-aligned.
+				If m_Font IsNot Nothing Then Draw.Font = m_Font
 				DrawPicture(Draw, Rect, PrefixPic, Alignment, XOffset, YOffset, Text, m_TG.m_TextOffset.X + 5)
 				
 				' PrefixPic must not be Nothing here. Text starts after the bitmap's own width
@@ -810,6 +811,7 @@ Namespace Controls.Grid.Formatting
 				
 				' The reserved width covers the main text, a space and the postfix, plus both
 				' renderers' text offsets, 5 pixels and the right margin.
+				If m_Font IsNot Nothing Then Draw.Font = m_Font
 				DrawPicture(Draw, Rect, PrefixPic, Alignment, XOffset, YOffset, Text & " " & PostfixText, m_TG.m_TextOffset.X + PostfixCellFormat.m_TG.m_TextOffset.X + 5 + TextMarginRight)
 				
 				XOffset += PrefixPic.Width + 5
@@ -932,7 +934,7 @@ Namespace Controls.Grid.Formatting
 				' Example: YOffset 0 and PicSize height 16 place the picture at 1 and the text at
 				' 18.
 				YOffset += 1
-				DrawPicture(Draw, Rect, Picture, PicSize, Alignment, XOffset, YOffset)
+				DrawPicture(Draw, New Rectangle(Rect.X, Rect.Y, Rect.Width, PicSize.Height), Picture, PicSize, Alignment, XOffset, YOffset)
 				
 				YOffset += PicSize.Height + 1
 				DrawText(Draw, Rect, Text, Alignment, XOffset, YOffset, TextMarginRight, isRowSelected:=False)
@@ -979,7 +981,7 @@ Namespace Controls.Grid.Formatting
 			Finally
 				'reset the graphics clipping region
 				Draw.SetClip(Rememberclip)
-				Rememberclip = Nothing
+				Rememberclip.Dispose()
 				myClip.Dispose()
 				Draw.Font = Rememberfont
 			End Try
