@@ -44,8 +44,10 @@ Friend Class GridFormats
     ' Keys are unique. A second format under an existing key is refused; it does not replace the
     ' first.
     If m_Keys.ContainsKey(DRF.Key) Then Throw New ArgumentException("key already exists")
-    ReDim Preserve m_CellHeights(m_Formats.Count - 1)
-    ReDim Preserve m_HeaderHeights(m_Formats.Count - 1)
+    ReDim Preserve m_CellHeights(m_Formats.Count)
+    ReDim Preserve m_HeaderHeights(m_Formats.Count)
+    m_CellHeights(m_Formats.Count) = -1
+    m_HeaderHeights(m_Formats.Count) = -1
     Dim ix As Integer = m_Formats.Add(DRF)
     DRF.m_Index = ix
     m_Keys.Add(DRF.Key, ix)
