@@ -341,8 +341,10 @@ Friend Class BorderFormat
 
             End If
 
-            Draw.GetGraphics.FillRegion(m_Fill.GetBrush(Rect), Area)
+            Dim FillBrush As Brush = m_Fill.GetBrush(Rect)
+            Draw.GetGraphics.FillRegion(FillBrush, Area)
             Area.Dispose()
+            If m_Fill.Type = FillFormat.FillType.LinearGradient Then FillBrush.Dispose()
         End If
     End Sub
 
@@ -429,8 +431,12 @@ Friend Class BorderFormat
             End If
 
             ' The gradient is sized to Rect only, not to the lower part.
-            Draw.GetGraphics.FillRegion(m_Fill.GetBrush(Rect), Area)
+            Dim FillBrush As Brush = m_Fill.GetBrush(Rect)
+            Draw.GetGraphics.FillRegion(FillBrush, Area)
             Area.Dispose()
+            If m_Fill.Type = FillFormat.FillType.LinearGradient Then FillBrush.Dispose()
+            GDExcludeRgn.Dispose()
+            GDRgn.Dispose()
         End If
     End Sub
 
