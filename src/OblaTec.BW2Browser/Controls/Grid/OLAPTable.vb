@@ -97,7 +97,7 @@ Namespace Controls.Grid
                     CalcUpCol(m_NewColIndices(i, 0), m_NewColIndices(i, 1), m_NewColKeys(i))
                 Next
             Catch exc As Exception
-
+                Throw
             End Try
         End Sub
 
