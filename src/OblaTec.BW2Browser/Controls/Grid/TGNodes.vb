@@ -361,7 +361,9 @@ Friend Class TGNodes
             ' Moving under the same parent does nothing, and a node cannot be its own parent.
             If Index = NewParentIndex Then Throw New ArgumentException
             Cut(Index)
+            If m_Nodes(Index).Expanded Then RootChildrenSize(m_Nodes(Index).ParentIndex, -m_Nodes(Index).ChildrenSize)
             AddToChildren(NewParentIndex, Index)
+            If m_Nodes(Index).Expanded Then RootChildrenSize(NewParentIndex, m_Nodes(Index).ChildrenSize)
             If m_Nodes(Index).ChildCount > 0 Then
                 SetChildrenLevels(Index)
             End If
@@ -431,6 +433,7 @@ Friend Class TGNodes
         ' Cut runs first so that Index's ParentChildIndex, read below, is current. If NextIndex
         ' was an earlier sibling of Index, Index has shifted down by one.
         Cut(NextIndex)
+        If m_Nodes(NextIndex).Expanded Then RootChildrenSize(m_Nodes(NextIndex).ParentIndex, -m_Nodes(NextIndex).ChildrenSize)
         OldLevel = m_Nodes(NextIndex).Level
         ParentIndex = m_Nodes(Index).ParentIndex
         ParentChildIndex = m_Nodes(Index).ParentChildIndex
@@ -445,7 +448,7 @@ Friend Class TGNodes
             ' Example with capacity 11 (upper bound 10) and Index at slot 2: slots 0 to 2 are
             ' copied as they are, and the 8 entries from slot 3 on move to slots 4 to 11.
             Array.Copy(m_Nodes(ParentIndex).Children, ParentChildIndex + 1, NewChildren, ParentChildIndex + 2, NewChildren.GetUpperBound(0) - ParentChildIndex - 1)
-            For SubIndex = ParentChildIndex + 1 To m_Nodes(ParentIndex).ChildCount
+            For SubIndex = ParentChildIndex + 2 To m_Nodes(ParentIndex).ChildCount
                 m_Nodes(NewChildren(SubIndex)).ParentChildIndex = SubIndex
             Next
             NewChildren(ParentChildIndex + 1) = NextIndex
@@ -460,6 +463,7 @@ Friend Class TGNodes
 
             m_MaxLevel = System.Math.Max(m_MaxLevel, m_Nodes(NextIndex).Level)
         End If
+        If m_Nodes(NextIndex).Expanded Then RootChildrenSize(ParentIndex, m_Nodes(NextIndex).ChildrenSize)
         ' Descendant levels change only when the move changed the node's depth.
         If OldLevel <> m_Nodes(NextIndex).Level Then
             SetChildrenLevels(NextIndex)
@@ -614,10 +618,11 @@ Friend Class TGNodes
         ' Example with every row 20 high and Value 45: 0 + 20 and 20 + 20 are within 45, but 40 +
         ' 20 is not, so the third row is returned with Offset 5.
         While (Top + Down + m_Nodes(ToReturn).Size <= Value) AndAlso (ToReturn >= 0)
+            Dim PassedSize As Integer = m_Nodes(ToReturn).Size
             ToReturn = m_Nodes(ToReturn).NextHierarchal(True)
             ' Past the last visible row the loop ends here and -1 is returned.
             If ToReturn < 0 Then Exit While
-            Top += m_Nodes(ToReturn).Size
+            Top += PassedSize
             If DrawParentOverChildren Then Down += m_Nodes(ToReturn).ChildrenSize
         End While
         Offset = Value - Top
