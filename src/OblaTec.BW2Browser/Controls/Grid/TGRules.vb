@@ -69,13 +69,22 @@ Namespace Controls.Grid
 		Public Overloads Sub Insert(Index As Integer, r As TGRule)
 			m_Rules.Insert(Index, r)
 			r.Index = Index
+			RenumberFrom(Index + 1)
+		End Sub
+
+		Private Sub RenumberFrom(Start As Integer)
+			For i As Integer = Start To m_Rules.Count - 1
+				If m_Rules(i) IsNot Nothing Then Item(i).Index = i
+			Next
 		End Sub
 
 		Public Overloads Sub Remove(r As TGRule)
 			' Detaches from the header first, because Dispose clears m_Header.
 			If r.Header IsNot Nothing Then r.Header.RemoveRule(r)
 			r.Dispose()
+			Dim Position As Integer = m_Rules.IndexOf(r)
 			m_Rules.Remove(r)
+			If Position >= 0 Then RenumberFrom(Position)
 		End Sub
 
 		Public Sub Clear()
@@ -428,7 +437,7 @@ Namespace Controls.Grid
 
 						m_Header = Value
 
-						If AddRuleToHeader Then m_Header.AddRule(Me)
+						If AddRuleToHeader AndAlso m_Header IsNot Nothing Then m_Header.AddRule(Me)
 					End If
 				End Set
 			End Property
@@ -865,6 +874,8 @@ Namespace Controls.Grid
 						End If
 					ElseIf Index > -1 AndAlso r.Index = -1 Then
 						Return -1
+					ElseIf Index = -1 AndAlso r.Index > -1 Then
+						Return 1
 					ElseIf Index > r.Index Then
 						Return 1
 					ElseIf Index < r.Index Then
