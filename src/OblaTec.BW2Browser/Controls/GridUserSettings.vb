@@ -167,8 +167,8 @@ Namespace Controls
 
 								' Must be set before Close. OnClose runs inside Close and would
 								' otherwise reload the defaults over what was just saved.
-								Me.m_IsSaved = True
 								Me.m_TG.SaveUserDefaults()
+								Me.m_IsSaved = True
 								Me.Close()
 
 							Catch ex As Exception
