@@ -355,6 +355,7 @@ Namespace Controls
                                 e.Handled = True
                             End If
 
+                            m_ChangeEveryKey = False
                             If m_DropDown.GetSelectedItem IsNot Nothing Then
                                 m_Input.Text = BuildInputText(m_DropDown.GetSelectedItem.CurrentCaption)
                                 m_Input.SelectionStart = m_SelectionStart
