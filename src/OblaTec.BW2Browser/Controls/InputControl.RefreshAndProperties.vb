@@ -32,7 +32,7 @@ Partial Public Class InputControl
         m_RightOffset = 0
 
         ' State merken
-        If (Active OrElse m_StickyFocus OrElse m_Input IsNot Nothing) AndAlso Enabled AndAlso Not m_Prop.ReadOnly AndAlso Me.Protection = Forms.RoleProtector.ProtectionLevel.ReadWrite Then
+        If (Active OrElse m_StickyFocus OrElse m_Input IsNot Nothing) AndAlso Enabled AndAlso (m_Prop Is Nothing OrElse Not m_Prop.ReadOnly) AndAlso Me.Protection = Forms.RoleProtector.ProtectionLevel.ReadWrite Then
             ' The state is built by adding flags. Focus and Disabled are exclusive here, and
             ' RequiresCorrection may be added on top further down.
             state = state + BW2Browser.Skin.ControlState.Focus
@@ -223,8 +223,8 @@ Partial Public Class InputControl
             End If
 
 			'  EreignisBild zeichnen
-            If m_WasInvalidValue OrElse _
-                (m_Prop IsNot Nothing AndAlso (m_Prop.IsDataMissing OrElse m_Prop.BusinessItem Is Nothing OrElse m_Prop.BusinessItem(m_Prop) <> ""))  _
+            If (m_WasInvalidValue OrElse _
+                (m_Prop IsNot Nothing AndAlso (m_Prop.IsDataMissing OrElse m_Prop.BusinessItem Is Nothing OrElse m_Prop.BusinessItem(m_Prop) <> "")))  _
                 AndAlso (Container.BusinessItem.IconExists("RequiresValue") AndAlso Container.Host.WarningLevel > 0) Then
                 ' ReDim Preserve to the old length grows the array by exactly one slot, so the
                 ' warning icon always ends up last and so appears furthest left.
@@ -424,7 +424,9 @@ Partial Public Class InputControl
             ' of 255.
             If Not Enabled OrElse m_Prop.ReadOnly Then
                 ' ColorPicture zeichnen
-                Draw.FillRectangle(New SolidBrush(System.Drawing.Color.FromArgb(160, Container.Backcolor)), rect)
+                Using FadeBrush As New SolidBrush(System.Drawing.Color.FromArgb(160, Container.Backcolor))
+                    Draw.FillRectangle(FadeBrush, rect)
+                End Using
             End If
 
             ' Any failure leaves Icon as Nothing. The graphics object and bitmap are disposed in
