@@ -54,12 +54,16 @@ Namespace Controls
                             LinkedBusinessItemID = CType(m_Prop.Value, Long)
                         End If
 
-                        HasPermissionToOpenLinkedBusinessObject = Container.ControlDataProvider.Portal.User.
-                                                                                        HasPermission(m_Prop.RelationBusinessObject.SecurityGroupGUID, _
-                                                                                              ItemPermission.Read, _
-                                                                                              m_Prop.RelationBusinessObject, _
-                                                                                              LinkedBusinessItemID, _
-                                                                                              Container.ControlDataProvider)
+                        Try
+                            HasPermissionToOpenLinkedBusinessObject = Container.ControlDataProvider.Portal.User.
+                                                                                            HasPermission(m_Prop.RelationBusinessObject.SecurityGroupGUID, _
+                                                                                                  ItemPermission.Read, _
+                                                                                                  m_Prop.RelationBusinessObject, _
+                                                                                                  LinkedBusinessItemID, _
+                                                                                                  Container.ControlDataProvider)
+                        Catch
+                            HasPermissionToOpenLinkedBusinessObject = False
+                        End Try
                     Else
                         HasPermissionToOpenLinkedBusinessObject = True
                     End If
