@@ -268,6 +268,7 @@ Partial Public Class InputControl
 
             If Not IsAllowedCharacter(e.KeyChar, thefirstpart) Then
                 e.Handled = True
+                Exit Sub
             End If
 
             ' The converted character replaces the selection. The keystroke is then marked handled
@@ -566,6 +567,7 @@ Partial Public Class InputControl
             If m_Prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tDate Then
                 m_IncludeDate = False
                 m_IncludeTime = False
+                m_DateAsText = False
 
                 Dim testdate As New Date(2000, 10, 9, 11, 59, 59)
 
