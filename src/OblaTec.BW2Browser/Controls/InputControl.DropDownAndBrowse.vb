@@ -225,7 +225,7 @@ Namespace Controls
 		Private Function IsDropDown() As Boolean
 			' Without list items or an SQL statement, only colour properties use a drop-down.
 			If (m_Prop Is Nothing OrElse m_Prop.ListItems Is Nothing) AndAlso m_SQLListItemsStatement = "" Then
-				Return m_Prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tColor
+				Return m_Prop IsNot Nothing AndAlso m_Prop.DataType = BusinessProperty.BusinessPropertyDataTypeEnum.tColor
 			Else
 				Return True
 			End If
@@ -457,9 +457,11 @@ Namespace Controls
 					End If
 
 					' When BrowseGUID names an object group, each caption gets its object's
-					' caption as a prefix, e.g. "Customer: Smith".
+					' caption as a prefix, e.g. "Customer: Smith". With a #sort# marker the prefix
+					' goes right after the marker, so it stays visible.
 					If blnMultiMode AndAlso portal.Cache.CacheExists(objID) Then
-						strItemValue = portal.ConfigurationInfo.BusinessObjectInfos(portal.Cache.GetItemBOID(objID)).CurrentCaption & ": " & strItemValue
+						Dim intPrefixIndex As Integer = strItemValue.IndexOf(strCAPTIONSORTKEY, StringComparison.InvariantCultureIgnoreCase)
+						strItemValue = strItemValue.Insert(If(intPrefixIndex = -1, 0, intPrefixIndex + strCAPTIONSORTKEY.Length), portal.ConfigurationInfo.BusinessObjectInfos(portal.Cache.GetItemBOID(objID)).CurrentCaption & ": ")
 					End If
 
 					Dim strItemPictureName As String = ""
