@@ -115,6 +115,7 @@ Namespace Controls
                                 Exit Sub
                             End If
                         Next
+                        m_DrawPicture = False
                     Else
                         m_DrawPicture = False
                     End If
