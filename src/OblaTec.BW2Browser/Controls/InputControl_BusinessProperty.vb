@@ -612,7 +612,7 @@ Namespace Controls
 					Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tColor
 						m_Prop.Value = Color.Empty
 					Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDate
-						m_Prop.Value = New Date() {}
+						m_Prop.Value = New Date()
 					Case BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tInteger,
 						  BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal,
 						  BusinessObjects.BusinessProperty.BusinessPropertyDataTypeEnum.tID
