@@ -289,6 +289,8 @@ Namespace Controls
             Set(ByVal Value As LabelBorderStyle)
                 If Not m_BorderStyle = Value Then
                     m_BorderStyle = Value
+                    CalculateHeight()
+                    OnResize(Position, Size)
                     Refresh()
                 End If
             End Set
