@@ -290,6 +290,7 @@ Public Class PagePreview
         If HeaderActive = True Then
             draw.Font = New Drawing.Font(Application.CurrentStyle.FontName, Application.CurrentStyle.FontSize, Drawing.FontStyle.Regular)
             draw.FontBrush = Drawing.Brushes.Black
+            m_HeaderHeight = 0
 
             ' A string that is Nothing equals "" in VB, so a header text never read from the
             ' settings is skipped as well.
@@ -351,6 +352,7 @@ Public Class PagePreview
         If FooterHeight = True Then
             draw.Font = New Drawing.Font(Application.CurrentStyle.FontName, Application.CurrentStyle.FontSize, Drawing.FontStyle.Regular)
             draw.FontBrush = Drawing.Brushes.Black
+            m_FooterHeight = 0
 
             If TextLeft <> "" Then
 
