@@ -169,9 +169,14 @@ Namespace Controls
                 Return m_Picture
             End Get
             Set(ByVal Value As Bitmap)
+                If Not m_Picture Is Nothing AndAlso Not m_Picture Is Value Then
+                    m_Picture.Dispose()
+                End If
                 m_Picture = Value
-                PicWidth = m_Picture.Width
-                PicHeight = m_Picture.Height
+                If Not m_Picture Is Nothing Then
+                    PicWidth = m_Picture.Width
+                    PicHeight = m_Picture.Height
+                End If
                 InvalidateDisplay()
             End Set
         End Property
