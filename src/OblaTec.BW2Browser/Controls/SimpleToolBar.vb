@@ -20,6 +20,7 @@ Public Class SimpleToolBar
 
     Friend WithEvents m_DropDown As DropDown
     Private m_MousePressedItem As MenuItemBody
+    Private m_MouseDownItem As MenuItemBody
     Private m_OverHead As Integer = 5
     Private m_Cells() As ToolBarCell = {}
     Private m_CellCount As Integer
@@ -181,8 +182,9 @@ Public Class SimpleToolBar
             Case ToolBarPosition.Top
                 pY = m_ContentRect.Top
             Case ToolBarPosition.Bottom
-                ' At the bottom, the first row is placed one row above the lower content edge.
-                pY = m_ContentRect.Bottom - m_RowSize
+                ' At the bottom, the rows are stacked upward from the lower content edge, so the
+                ' first row is placed above the others.
+                pY = m_ContentRect.Bottom - Math.Max(1, m_RowCount) * (m_RowSize + m_DistBetweenRows) + m_DistBetweenRows
             Case ToolBarPosition.Left
                 pY = m_ContentRect.Left
             Case ToolBarPosition.Right
@@ -341,7 +343,7 @@ Public Class SimpleToolBar
         Dim sz As New Size(WD, HT)
         ' Ensure that at least one cell is visible.
 
-        Dim m_ContentRect = New Rectangle(m_LeftBorder + 1, m_UpperBorder, sz.Width - 1 - m_LeftBorder - m_RightBorder - m_DistBetweenItems, sz.Height - m_UpperBorder - m_LowerBorder)
+        Dim m_ContentRect = New Rectangle(m_LeftBorder + 1, m_UpperBorder, sz.Width - 1 - m_LeftBorder - m_RightBorder, sz.Height - m_UpperBorder - m_LowerBorder)
         Dim RowCount = 1
         Dim pX = m_ContentRect.Left
 
@@ -369,20 +371,22 @@ Public Class SimpleToolBar
 
                         End Select
                     Else
-                        ' The first cell on a row still reserves m_CellSize, and continuation rows
-                        ' start at Left + m_CellSize.
-                        pX += m_CellSize
+                        ' The first cell on a row reserves no space, and continuation rows
+                        ' start at Left, as in OnRefresh.
                     End If
 
                     For i = 0 To .m_ItemCount - 1
                         Dim tbmi = .m_Items(i)
                         If tbmi IsNot Nothing Then
+                            If i > 0 Then
+                                pX += m_ItemLeftBorder
+                            End If
                             Dim pW = m_ItemLeftBorder + tbmi.m_Size.Width + m_ItemRightBorder
                             If pX + pW > m_ContentRect.Right Then
-                                pX = m_ContentRect.Left + m_CellSize
+                                pX = m_ContentRect.Left
                                 RowCount += 1
                             End If
-                            pX += pW + m_DistBetweenItems
+                            pX += tbmi.m_Size.Width + m_DistBetweenItems + m_ItemRightBorder
 
 
                         Else
@@ -400,7 +404,7 @@ Public Class SimpleToolBar
                             ' Same look-ahead as OnRefresh: a separator that cannot fit together
                             ' with the next item starts a new row instead of taking space.
                             If pX + m_ItemRightBorder + 2 + barbodyExtraWidth > m_ContentRect.Right Then
-                                pX = m_ContentRect.Left + m_CellSize
+                                pX = m_ContentRect.Left - m_ItemLeftBorder
                                 RowCount += 1
                             Else
                                 pX += m_ItemRightBorder + 2
@@ -689,6 +693,7 @@ Public Class SimpleToolBar
         If Not Enabled Then Return
         ' The button is recorded even when no item is pressed, so the next mouse-up reports it.
         m_PressedButton = Button
+        m_MouseDownItem = m_MouseOverItem
         If m_MouseOverItem IsNot Nothing AndAlso m_MouseOverItem.AllowButtonPressed(Button) Then
             m_MousePressedItem = m_MouseOverItem
             m_Pressed = True
@@ -698,6 +703,8 @@ Public Class SimpleToolBar
     Protected Overrides Sub OnMouseUp(x As Integer, y As Integer)
 
         If Not Enabled Then Return
+        Dim downItem = m_MouseDownItem
+        m_MouseDownItem = Nothing
         m_MousePressedItem = Nothing
         m_Pressed = False
         InvalidateDisplay()
@@ -706,8 +713,9 @@ Public Class SimpleToolBar
             RaiseClick(Nothing, m_PressedButton)
             Return
         End If
-        ' The item's action fires on release, over the item now under the pointer, using the
-        ' button recorded at mouse-down.
+        ' The item's action fires on release, only when the pointer is still over the item that
+        ' was under it at mouse-down, using the button recorded at mouse-down.
+        If m_MouseOverItem IsNot downItem Then Return
         m_MouseOverItem.MouseDown(x, y, m_PressedButton)
     End Sub
     Protected Overrides Sub OnMouseMove(x As Integer, y As Integer)
