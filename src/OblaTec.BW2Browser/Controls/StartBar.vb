@@ -379,7 +379,7 @@ Namespace Controls
                 Return m_SmallIconSize
             End Get
             Set(ByVal value As Integer)
-                If (value >= 0) Then
+                If (value > 0) Then
                     If (m_SmallIconSize <> value) Then
                         m_SmallIconSize = value
                         UpdateAll()
@@ -398,6 +398,8 @@ Namespace Controls
                 If (value >= m_SmallIconSize) Then
                     If (m_LargeIconSize <> value) Then
                         m_LargeIconSize = value
+                        UpdateAll()
+                        InvalidateDisplay()
                     End If
                 End If
             End Set
@@ -521,6 +523,11 @@ Namespace Controls
         Public Sub Clear(Optional ByVal RemoveItems As Boolean = False)
             m_StartBarItems.Clear()
             m_ItemCount = 0
+            m_OrginalInfoItems.Clear()
+            m_DrawingInfoItems.Clear()
+            m_HoverItem = Nothing
+            m_PressedItem = Nothing
+            InvalidateDisplay()
         End Sub
 
         Public Sub FillFromTBActions()
