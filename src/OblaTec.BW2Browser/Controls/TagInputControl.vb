@@ -409,7 +409,7 @@ Namespace Controls
 
                 ' Selecting a tag while an earlier page is shown hides the text box.
                 If m_FirstVisibleLine < (m_LinesCount - m_MaxLines) Then
-                    m_Input.Hide()
+                    If Not m_Input Is Nothing Then m_Input.Hide()
                 Else
                     If Not m_Input Is Nothing AndAlso Not m_Input.Visible Then
                         m_Input.Show()
@@ -502,7 +502,7 @@ Namespace Controls
                         GoToNextLine(ShiftPressed)
                     End If
                 Case Keys.A
-                    If ControlPressed Then
+                    If ControlPressed AndAlso m_Tags.Count > 0 Then
                         ' Anchor on the first tag, so a following Shift+arrow extends from the
                         ' start.
                         m_FirstSelectedTag = m_Tags(0)
@@ -976,6 +976,7 @@ Namespace Controls
         Public Sub ResumeModify(Optional ByVal RaiseModifyIfRequired As Boolean = True)
             m_suspendModify = False
             If m_setModify Then
+                m_setModify = False
                 Modified = True
                 If RaiseModifyIfRequired Then
                     SetTagCollectionModified()
@@ -1285,6 +1286,7 @@ Namespace Controls
             If Not m_TagsDropDown Is Nothing Then
                 m_TagsDropDown.Hide()
                 m_TagsDropDown = Nothing
+                If Not m_form Is Nothing Then RemoveHandler m_form.Deactivate, AddressOf ControlForm_Deactivate
             End If
             m_Tags.Clear()
             m_DropDownTagslist.Clear()
@@ -2872,6 +2874,9 @@ Namespace Controls
                     selectedTag = m_FirstSelectedTag
                 End If
                 Dim indexSelectedTag As Integer = m_Tags.LastIndexOf(selectedTag)
+                If (indexSelectedTag < 0) Then
+                    Exit Sub
+                End If
                 Dim currentLine As Integer = m_TagMetric(indexSelectedTag).nrLine
                 Dim totalLine As Integer = m_TagMetric(m_TagMetric.GetUpperBound(0)).nrLine
                 If currentLine < totalLine Then
