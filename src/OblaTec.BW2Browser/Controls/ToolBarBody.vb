@@ -90,7 +90,7 @@ Namespace Controls
             Try
                 ' An exception from drawing the drop-down arrow is ignored, so a skin that cannot
                 ' draw it still shows the caption and the disabled overlay.
-                Me.Skin.ControlSkin.DrawImage(Draw, New Rectangle(New Point(0, 0), Size), "DropDownToolBarButton", State, New IconInfo(IconAlignment.Center, IconAlignment.Center))
+                Me.Skin.ControlSkin.DrawImage(Draw, New Rectangle(Size.Width - ButtonSize, 0, ButtonSize, Size.Height), "DropDownToolBarButton", State, New IconInfo(IconAlignment.Center, IconAlignment.Center))
             Catch
             End Try
             ' This is drawn after the caption and arrow so the disabled background lies over them.
@@ -145,7 +145,7 @@ Namespace Controls
             ' same value count as unchanged, and no events are raised.
             If b.SelectedColor.ToArgb <> SelectedColor.ToArgb Then
                 Dim OkToProceed As Boolean = False
-                Dim e As New ColorPickerMenuItem.BeforeClick With {.MenuItemName = b.Key, .SelectedColor = b.SelectedColor}
+                Dim e As New ColorPickerMenuItem.BeforeClick With {.MenuItemName = b.Key, .SelectedColor = SelectedColor}
                 Bar.Container.RaiseControlEvent(Bar, e)
 
                 ' When a handler marks the event handled, it decides the outcome. AllowClick False
@@ -366,7 +366,7 @@ Namespace Controls
                 ' With AdjustToMaxWidth the arrow is pinned to the right edge; otherwise it starts
                 ' right after the icon and caption.
                 If AdjustToMaxWidth Then
-                    Me.Skin.ControlSkin.DrawMenuItemBorder(Draw, New Rectangle(New Point(0, 0), Size), Size.Width - m_DropDownIconWidth, 0, m_DropDownIconWidth, Size.Height, Item.SubStyle, Bar.DefaultItemSubStyle, ControlState.Hover)
+                    Me.Skin.ControlSkin.DrawMenuItemBorder(Draw, New Rectangle(New Point(0, 0), Size), Size.Width - m_DropDownIconWidth, 0, Size.Width - m_DropDownIconWidth, Size.Height, Item.SubStyle, Bar.DefaultItemSubStyle, ControlState.Hover)
                 Else
                     Me.Skin.ControlSkin.DrawMenuItemBorder(Draw, New Rectangle(New Point(0, 0), Size), ImageWidth + AutoSize, 0, ImageWidth + AutoSize, Size.Height, Item.SubStyle, Bar.DefaultItemSubStyle, ControlState.Hover)
                 End If
