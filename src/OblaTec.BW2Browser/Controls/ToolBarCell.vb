@@ -162,6 +162,11 @@ Namespace Controls
 
             Next
 
+            If (Pos = Position) Then
+                NewItems(Pos) = CreateBarBody(Item, ShowCaption)
+                Pos += 1
+            End If
+
             m_Items = NewItems
             m_ItemCount = Pos
 
