@@ -125,6 +125,7 @@ AND UserToolbarFilter_Key = {2}", p.User.ID, BusinessItem.BusinessObject.ID(), C
                 Dim value As String = p.GetSQLValue(sql)
                 If String.IsNullOrEmpty(value) Then
                     filterToolbar.ClearSelection()
+                    Return
                 End If
                 Dim filterTable As New Tools.Table
                 filterTable.SetBytes(Convert.FromBase64String(value))
