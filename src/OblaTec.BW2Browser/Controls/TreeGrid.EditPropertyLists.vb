@@ -60,7 +60,7 @@ Namespace Controls
                         With DirectCast(DirectCast(EditItem.Host("ListAddedFields"), Tools.List).Value, ListItems)
                             For i = 0 To .Count - 1
                                 If .Item(i).Selected Then
-                                    Removed = Me.RemoveField(CType(.Item(i).Key, TGHeaders.TGHeader))
+                                    If Me.RemoveField(CType(.Item(i).Key, TGHeaders.TGHeader)) Then Removed = True
                                 End If
                             Next i
                         End With
