@@ -248,7 +248,7 @@ Namespace Controls
             Dim bc As String = "SelectAll"
             If RefreshAvailableList AndAlso CType(CType(EditItem.Host("ListFields"), List).Value, ListItems).AreAllSelected() Then
                 bc = "ClearSelection"
-            ElseIf CType(CType(EditItem.Host("ListAddedFields"), List).Value, ListItems).AreAllSelected() Then
+            ElseIf Not RefreshAvailableList AndAlso CType(CType(EditItem.Host("ListAddedFields"), List).Value, ListItems).AreAllSelected() Then
                 bc = "ClearSelection"
             End If
 
