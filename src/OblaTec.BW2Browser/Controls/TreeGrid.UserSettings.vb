@@ -209,21 +209,19 @@ Implements Infos.IUpdatableGridInfo
         Dim Objects As Hashtable = DefaultValues.m_Objects
         'DefaultValues
         If Objects IsNot Nothing Then
-            For h As Integer = 0 To Objects.Count - 1
-                For Each KeyLoop As Object In Objects.Keys
-                    Dim ObjectDV As Object = Objects(KeyLoop)
-                    If ObjectDV Is Nothing Then Continue For
-                    Dim VDV As Grid.ObjectDefaultValues = CType(ObjectDV, Grid.ObjectDefaultValues)
-                    For Each key As Object In VDV.m_Values.Keys
-                        tw.WriteStartElement("DefaultValue")
-                        Dim bokey As String = CType(KeyLoop, String)
-                        If bokey <> keyBOUnion Then
-                            tw.WriteAttributeString("ReferenceGuid", bokey)
-                        End If
-                        tw.WriteAttributeString("PropertyName", CType(key, String))
-                        tw.WriteAttributeString("Value", CType(VDV.m_Values(key), String))
-                        tw.WriteEndElement()
-                    Next
+            For Each KeyLoop As Object In Objects.Keys
+                Dim ObjectDV As Object = Objects(KeyLoop)
+                If ObjectDV Is Nothing Then Continue For
+                Dim VDV As Grid.ObjectDefaultValues = CType(ObjectDV, Grid.ObjectDefaultValues)
+                For Each key As Object In VDV.m_Values.Keys
+                    tw.WriteStartElement("DefaultValue")
+                    Dim bokey As String = CType(KeyLoop, String)
+                    If bokey <> keyBOUnion Then
+                        tw.WriteAttributeString("ReferenceGuid", bokey)
+                    End If
+                    tw.WriteAttributeString("PropertyName", CType(key, String))
+                    tw.WriteAttributeString("Value", CType(VDV.m_Values(key), String))
+                    tw.WriteEndElement()
                 Next
             Next
         End If
@@ -675,6 +673,7 @@ Implements Infos.IUpdatableGridInfo
         If GUID = "" Then Exit Sub
         Dim Key As String = GUID & "Filters"
         m_FillFiltersControls = True
+        Try
         If UserSettings.KeyExists(Key) Then
             Dim MS As New System.IO.MemoryStream(UserSettings.GetBytes(Key))
             Dim Reader As New IO.BinaryReader(MS)
@@ -720,7 +719,9 @@ Implements Infos.IUpdatableGridInfo
             Reader.Close()
             MS.Close()
         End If
-        m_FillFiltersControls = False
+        Finally
+            m_FillFiltersControls = False
+        End Try
     End Sub
 #End Region
 
