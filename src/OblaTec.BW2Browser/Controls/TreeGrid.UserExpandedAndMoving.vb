@@ -350,16 +350,16 @@ Partial Public Class TreeGrid
 			Dim DataR As Rectangle = m_DataRect
 			If m_ScrollV.Visible Then DataR.Width -= m_ScrollV.Size.Width - 1
 			If m_ScrollH.Visible Then DataR.Height -= m_ScrollH.Size.Height - 1
-			DataR.Offset(Position)
+			DataR.Offset(New Point(Position.X, Position.Y + Container.PageRowsAreaHeight))
 			Reg = New Region(DataR)
 			G.Clip = Reg
 			Dim Rect As New Rectangle(m_MoveRowPos.X, m_MoveRowPos.Y, m_MoveRowRect.Width, m_MoveRowRect.Height)
 			Dim Pt As Point = m_MoveRowPos
-			Pt.Offset(Position.X, Position.Y)
+			Pt.Offset(Position.X, Position.Y + Container.PageRowsAreaHeight)
 			G.DrawImage(GetBitmap(), Pt.X, Pt.Y, Rect, GraphicsUnit.Pixel)
 			If m_MoveRowDest IsNot Nothing Then
 				Pt = m_MoveRowDest.m_Rect.Location
-				Pt.Offset(Position.X, Position.Y)
+				Pt.Offset(Position.X, Position.Y + Container.PageRowsAreaHeight)
 				Rect = m_MoveRowDest.m_Rect
 				G.DrawImage(GetBitmap(), Pt.X, Pt.Y, Rect, GraphicsUnit.Pixel)
 			End If
