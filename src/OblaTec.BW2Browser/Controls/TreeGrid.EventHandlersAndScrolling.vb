@@ -71,7 +71,7 @@ Partial Public Class TreeGrid
         If header IsNot Nothing Then
             prefixIcon = GetPrefixPicture(header, rowIndex)
             postfixText = GetPostfixText(header, rowIndex)
-            If rowIndex >= 0 Then
+            If rowIndex >= 0 AndAlso colIndex >= 0 AndAlso colIndex < m_Table.Columns.Count Then
                 formattedText = GetFormattedText(m_Table.GetValue(rowIndex, colIndex), header.ValueFormat, -1, False)
             End If
             isPicture = header.m_PictureBehaviour
