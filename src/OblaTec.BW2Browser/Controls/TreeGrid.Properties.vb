@@ -561,7 +561,7 @@ Namespace Controls
             ' m_Style is stored first because the calls that follow read it. RowGCVisible also
             ' checks m_Style before deciding its value.
             m_Style = Style
-            Me.RowGCVisible = m_Style = StyleTypes.Hierarchical
+            Me.RowGCVisible = m_Style <> StyleTypes.Hierarchical
             Me.ConfigureToolbars()
             Me.SetDrawingStyle()
             Me.SetNodes(True)
