@@ -213,7 +213,7 @@ Partial Public Class TreeGrid : Inherits OblaTec.BW2Browser.Forms.Control
 								For X As Integer = 0 To m_Table.RowCount - 1
 									Value = CType(m_Table.GetValue(X, FieldName), String)
 
-									If Translation Is Nothing = False Then
+									If Translation Is Nothing = False AndAlso Value = "" = False Then
 										Value = CType(Translation.Translate(CType(Value, Long)), String)
 									End If
 
@@ -337,7 +337,9 @@ Partial Public Class TreeGrid : Inherits OblaTec.BW2Browser.Forms.Control
 										Dim BItem As BusinessObjects.BusinessItem = Nothing
 
 										Try
-											BItem = NewItem(BOInfo, False)
+											If Items(X) = 0 = False Then
+												BItem = NewItem(BOInfo, False)
+											End If
 
 											If BItem Is Nothing = False AndAlso Items(X) = 0 = False Then
 												BItem.Properties(BrowseInfo.Name).Value = Items(X)
