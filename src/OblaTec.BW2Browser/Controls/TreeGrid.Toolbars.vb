@@ -238,7 +238,7 @@ Namespace Controls
 						If m_TB_Standard.Item("RecordCount").CurrentCaption <> l_Text Then
 							m_TB_Standard.Item("RecordCount").CurrentCaption = l_Text
 						End If
-						Dim l_cfgText = GetCaptionByKey("TTTGridNumberOfRecordsMoreData")
+						Dim l_cfgText = GetCaptionByKey(If(l_Text.EndsWith("+"), "TTTGridNumberOfRecordsMoreData", "TTTGridNumberOfRecords"))
 						m_TB_Standard.Item("RecordCount").CurrentToolTipText = l_cfgText
 					Else
 						m_TB_Standard.Add("RecordCount", l_StrLen, l_Text, "TTTGridNumberOfRecords")
