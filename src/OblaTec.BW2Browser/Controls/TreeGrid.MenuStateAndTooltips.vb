@@ -375,6 +375,7 @@ Partial Public Class TreeGrid
 				If e.Thumbnail AndAlso Not Row Is Nothing Then
 					Dim R As New Rectangle(Column.m_Rect.Left + Me.Position.X, Row.m_Rect.Top + Me.Position.Y, Column.m_Rect.Width, Row.m_Rect.Height)
 					MyBase.Container.ToolTipTextActivate(Me.m_Table.GetValue(Row.m_Node.DataLink, IDColumn), Text, R, Nothing)
+					Return
 				End If
 			End If
 			If Display Then
