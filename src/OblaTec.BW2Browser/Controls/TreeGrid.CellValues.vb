@@ -40,9 +40,9 @@ Namespace Controls
             ' built below.
             ResultList = New SortedList(CaseInsensitiveComparer.DefaultInvariant)
 
-            UnilingualTranslation = Translation <> ""
+            UnilingualTranslation = Translation <> "" AndAlso InStr(Translation, "\") <= 0
             Info = DefaultBusinessObjectInfo
-            ' Only with a translation is the business object taken from the current row. A failed
+            ' Only with a translation without a backslash is the business object taken from the current row. A failed
             ' lookup leaves Info as Nothing, so the result is an empty list.
             If UnilingualTranslation AndAlso Info Is Nothing Then
                 Try
