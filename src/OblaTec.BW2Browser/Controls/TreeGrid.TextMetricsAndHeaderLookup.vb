@@ -71,7 +71,9 @@ Partial Public Class TreeGrid
                     End If
                 Case BW2Global.DataTypeEnum.tInteger,
                      BW2Global.DataTypeEnum.tLong
-                    Dim MemberID As Int64 = CLng(Value)
+                    Dim MemberID As Int64
+
+                    If Not Int64.TryParse(Value, MemberID) Then MemberID = 0
 
                     If MemberID <> 0 Then
                         Dim Tree As Cache.TranslationTree = m_Portal.Cache.GetTranslationTree(VisibleColumn.Translation)
@@ -375,6 +377,7 @@ Partial Public Class TreeGrid
         m_FormatLink.Header.Border.Fill.Color1 = Color.Empty
         m_FormatLink.Header.Font.Fill.Color1 = Color.Empty
 
+        If Not m_FormatMeasureHeader Is Nothing Then m_FormatMeasureHeader.Dispose()
         m_FormatMeasureHeader = New DataRowFormat(Me, "measureheader")
         m_FormatMeasureHeader.Cell.BackgroundFill.Color1 = Color.Empty
         m_FormatMeasureHeader.Cell.Border.Fill.Color1 = Color.Empty
