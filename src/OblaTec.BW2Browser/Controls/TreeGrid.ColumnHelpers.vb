@@ -319,7 +319,7 @@ Namespace Controls
 
             If Not Column = "" AndAlso Not m_Table Is Nothing AndAlso m_Table.Columns(Column) Then
 
-                BO = GetBOInfoFromBOID(CType(m_Table.GetValue(RowIndex, m_BOIDColumn), Long))
+                BO = GetBOInfoFromBOID(CType(m_Table.GetValue(RowIndex, Column), Long))
 
             End If
             Return BO
