@@ -1,5 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Globalization
+Imports System.Text.RegularExpressions
 Imports System.Windows.Forms
 
 Imports OblaTec.BW2Browser.Controls.Grid
@@ -190,7 +191,7 @@ Namespace Controls
           ' the next word.
           Dim ShortTableName As String = ""
           Dim Pos As Integer = InStr(SQL.ToLower(CultureInfo.InvariantCulture), "from")
-          If Pos > -1 Then
+          If Pos > 0 Then
             Dim Parts As String() = Split(SQL.Substring(Pos + 4), " ")
             For i As Integer = 0 To Parts.GetUpperBound(0)
               Try
@@ -458,7 +459,7 @@ Namespace Controls
 
         ' Update case-when-block status
         ' Starts and ends on same part potentially
-        CaseWhenState = CaseWhenState + CountString(CurrentPart, "case") - CountString(CurrentPart, "end") + CountString(CurrentPart, "(") - CountString(CurrentPart, ")")
+        CaseWhenState = CaseWhenState + CountWord(CurrentPart, "case") - CountWord(CurrentPart, "end") + CountString(CurrentPart, "(") - CountString(CurrentPart, ")")
 
         ' Is case-when-block completed?
         If CaseWhenState = 0 Then
@@ -478,6 +479,13 @@ Namespace Controls
       ' return errorneous data
       Return Split(ColumnPart, ",")
 
+    End Function
+
+    ''' <summary>
+    ''' Counts case-insensitive whole-word occurrences, so "vendor" holds no "end".
+    ''' </summary>
+    Private Function CountWord(ByVal input As String, ByVal word As String) As Integer
+      Return Regex.Matches(input, "\b" & Regex.Escape(word) & "\b", RegexOptions.IgnoreCase Or RegexOptions.CultureInvariant).Count
     End Function
 
 #Region "Function of column distinction"
