@@ -487,7 +487,7 @@ Namespace Controls
                 If BOIDs.GetUpperBound(0) > 0 Then
                     For BOIndex As Integer = 0 To BOIDs.GetUpperBound(0)
                         Dim BOInfoCurrent As BusinessObjectInfo = m_Portal.ConfigurationInfo.BusinessObjectInfos(CLng(BOIDs(BOIndex)))
-                        Table = InsertCachedValues(BOInfoCurrent, Table, Columns)
+                        If InsertCachedValues(BOInfoCurrent, Table, Columns) Is Nothing Then Return Nothing
                     Next
                     Return Table
                 Else
@@ -624,27 +624,27 @@ Namespace Controls
 
             'Tests the Rows Headers
             '==============================================================================================================
-            AreCacheColumns(m_RowGCHeaders, Columns, IDColumn)
+            If Not AreCacheColumns(m_RowGCHeaders, Columns, IDColumn) Then Return False
 
             'Tests the Pool Headers
             '==============================================================================================================
-            AreCacheColumns(m_PoolHeaders, Columns, IDColumn)
+            If Not AreCacheColumns(m_PoolHeaders, Columns, IDColumn) Then Return False
 
             'Tests the Hidden Headers
             '==============================================================================================================
-            AreCacheColumns(m_HiddenHeaders, Columns, IDColumn)
+            If Not AreCacheColumns(m_HiddenHeaders, Columns, IDColumn) Then Return False
 
             If m_Style <> StyleTypes.OLAP Then
 
                 'Test the Header columns
                 '==============================================================================================================
-                AreCacheColumns(m_ColumnHeaders, Columns, IDColumn)
+                If Not AreCacheColumns(m_ColumnHeaders, Columns, IDColumn) Then Return False
 
                 If m_Rules IsNot Nothing Then
                     For RulesIndex As Integer = 0 To m_Rules.Count - 1
                         Dim Header As TGHeaders.TGHeader = m_Rules(RulesIndex).Header
                         If Header IsNot Nothing Then
-                            IsCacheColumn(Header, Columns, IDColumn)
+                            If Not IsCacheColumn(Header, Columns, IDColumn) Then Return False
                         End If
                     Next
                 End If
@@ -654,7 +654,7 @@ Namespace Controls
                 'Test OLAP Columns Header
                 '==============================================================================================================
 
-                AreCacheColumns(m_ColGCHeaders, Columns, IDColumn)
+                If Not AreCacheColumns(m_ColGCHeaders, Columns, IDColumn) Then Return False
 
                 'Test OLAP Columns Header
                 '==============================================================================================================
