@@ -279,7 +279,7 @@ Namespace Controls
                                 DataTypeEnum.tInteger, DataTypeEnum.tDecimal
                                 Dim CellValue As Double
                                 CellValue = CDbl(m_Table.GetValue(RowCount, MeasureFields(idx)))
-                                GroupTotals(FinalIDX, idx) = Math.Max(CDbl(GroupTotals(FinalIDX, idx)), CellValue)
+                                GroupTotals(FinalIDX, idx) = If(GroupTotals(FinalIDX, idx) Is Nothing, CellValue, Math.Max(CDbl(GroupTotals(FinalIDX, idx)), CellValue))
                                 If (GroupTotalsMax(FinalIDX, idx) Is Nothing) Then
                                     GroupTotalsMax(FinalIDX, idx) = CellValue
                                 Else
