@@ -133,7 +133,7 @@ Namespace Controls
             End If
 
 
-            m_CellFont = Skin.ControlSkin.GridCellFont
+            m_CellFont = CType(Skin.ControlSkin.GridCellFont.Clone, Font)
             m_CellFontBrush = New SolidBrush(Skin.ControlSkin.GridCellFontBrushColor)
             ' The header font is a clone of the skin font, so disposing it leaves the skin's font
             ' untouched.
