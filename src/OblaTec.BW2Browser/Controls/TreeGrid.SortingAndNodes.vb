@@ -197,7 +197,7 @@ Namespace Controls
         End Function
 
         Private Sub SetSortOrderByColumns()
-            Dim sl As SortedList = GetOrderByColumns()
+            Dim sl As SortedList = GetOrderByColumns(False)
             m_Table.SortIndexes.Clear()
             Dim ob(sl.Count - 1) As OrderByInfo
             For Idx As Integer = 0 To sl.Count - 1
@@ -466,19 +466,25 @@ Namespace Controls
             ' Here only leaves can qualify, so nodes with children are always passed through on
             ' the way down.
             Dim NotOK = Not ((m_RowNodes(nodeindex).ChildCount = 0) AndAlso ((Not IsOutlook) OrElse (m_RowNodes(nodeindex).Level > 1)) AndAlso (m_RowNodes(nodeindex).DataLink >= 0) AndAlso IsRowSelectable(m_RowNodes(nodeindex).DataLink))
+            ' Once stepping back, a parent reached from its first child is not entered again.
+            Dim Back As Boolean = False
             Do Until Not NotOK
-                If (Not RespectExpanded) OrElse m_RowNodes(nodeindex).Expanded Then
+                If (Not Back) AndAlso ((Not RespectExpanded) OrElse m_RowNodes(nodeindex).Expanded) Then
 
                     If Expand Then ExpandIndex(m_RowNodes, nodeindex)
                     If m_RowNodes(nodeindex).ChildCount <= 0 Then
                         ' A leaf that fails steps backward in hierarchical order.
                         nodeindex = m_RowNodes(nodeindex).PrevHierarchal(RespectExpanded)
+                        Back = True
                     Else
                         nodeindex = m_RowNodes(nodeindex).Children(m_RowNodes(nodeindex).ChildCount - 1)
                     End If
                 Else
                     nodeindex = m_RowNodes(nodeindex).PrevHierarchal(RespectExpanded)
+                    Back = True
                 End If
+                ' No leaf qualifies: like GetFirstNodeIndex, the last node visited is returned.
+                If nodeindex <= 0 Then Return rn.Children(0)
                 If m_RowNodes(nodeindex).ChildCount = 0 Then
                     NotOK = Not (((Not IsOutlook) OrElse (m_RowNodes(nodeindex).Level > 1)) AndAlso (m_RowNodes(nodeindex).DataLink >= 0) AndAlso IsRowSelectable(m_RowNodes(nodeindex).DataLink))
                 Else
@@ -650,7 +656,7 @@ Namespace Controls
                 ' scanned. The result is a GetRowNo number, and 0 for empty or out-of-range input.
                 Dim RowIndex As Integer = Headers(HeaderIndex).m_Node.DataLink
                 Dim Idx As Integer = HeaderIndex + 1
-                Do While (RowIndex = -1) OrElse (Idx > Headers.Count)
+                Do While (RowIndex = -1) AndAlso (Idx < Headers.Count)
                     RowIndex = Headers(Idx).m_Node.DataLink
                     Idx += 1
                 Loop
@@ -667,7 +673,7 @@ Namespace Controls
             Else
                 Dim RowIndex = Headers(HeaderIndex).m_Node.DataLink
                 Dim Idx As Integer = HeaderIndex - 1
-                Do While (RowIndex = -1) OrElse Idx > Headers.Count
+                Do While (RowIndex = -1) AndAlso Idx >= 0
                     RowIndex = Headers(Idx).m_Node.DataLink
                     Idx -= 1
                 Loop
