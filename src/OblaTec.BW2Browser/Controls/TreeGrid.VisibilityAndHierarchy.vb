@@ -48,9 +48,9 @@ Namespace Controls
 
                 If Column.m_Rect.Right > iScrollWidth Then
                     ScrollValue += Column.m_Rect.Right - iScrollWidth
-                    If Column.m_Rect.Left < iDrawingWidth Then
-                        ScrollValue -= iDrawingWidth - Column.m_Rect.Left
-                    End If
+                End If
+                If Column.m_Rect.Left < iDrawingWidth Then
+                    ScrollValue -= iDrawingWidth - Column.m_Rect.Left
                 End If
 
             End If
