@@ -57,11 +57,11 @@ Partial Public Class TreeGrid
         Dim parentKey As Long = CLng(m_Table.GetValue(i, m_HierarchicalParentColumn))
 
         levelOrderList(i) = New TableUtilities.LevelOrder(CStr(key), CStr(parentKey), i)
-        ' The first row with a given ID owns it. Later rows with the same ID are recorded only in
+        ' The first row with a given ID owns it. The next row with the same ID is recorded only in
         ' cycleElements.
         If Not tableElements.ContainsKey(key) Then
           tableElements.Add(key, i)
-        Else
+        ElseIf Not cycleElements.ContainsKey(CStr(key)) Then
           cycleElements.Add(CStr(key), i)
         End If
       Next i
@@ -110,7 +110,7 @@ Partial Public Class TreeGrid
         While hashtableEnumerator.MoveNext()
           Dim currEntry As DictionaryEntry = CType(hashtableEnumerator.Current, DictionaryEntry)
           ' Rows with duplicate IDs are shown at the top level, under key 0.
-          m_RowNodes.Add(0, CStr(currEntry.Key), CInt(currEntry.Key), "", "")
+          m_RowNodes.Add(0, CStr(currEntry.Key), CInt(currEntry.Value), "", "")
         End While
       End If
 
