@@ -96,6 +96,7 @@ Namespace Controls
                 DBS.Execute()
             Catch X As Exception
                 Dim ErrMessage As String = X.Message
+                TraceError(X)
             End Try
         End Sub
 
@@ -425,7 +426,7 @@ Namespace Controls
                     Dim ChildNode As Grid.TGNodes.Node = m_RowNodes(Node.Children(I))
                     If ChildNode.ChildCount > 0 Then
                         Dim ChildValue As Decimal = CDec(SetLocalNumericValues(Column, ChildNode))
-                        If Column.m_CalculateSum Then
+                        If Column.m_CalculateSum OrElse Column.m_CalculateAverage Then
                             ' Value starts as Nothing, which CDec reads as 0, so the first
                             ' addition starts from zero.
                             Value = CDec(Value) + ChildValue
