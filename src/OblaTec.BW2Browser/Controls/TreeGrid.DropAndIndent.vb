@@ -178,10 +178,11 @@ Namespace Controls
     Private Sub DropRowInner(MovingID As Long, TargetID As Long)
 
       Dim iRDMoving As Integer = m_RowNodes.GetIndexFromKey(CStr(MovingID))
-      ' An index of 0 also exits here, so the node at index 0 is never moved by ID. The target
-      ' index is not checked.
+      ' An index of 0 also exits here, so the node at index 0 is never moved by ID. A target
+      ' without a node (index 0, the root) also exits.
       If iRDMoving <= 0 Then Exit Sub
       Dim iRDTarget As Integer = m_RowNodes.GetIndexFromKey(CStr(TargetID))
+      If iRDTarget <= 0 Then Exit Sub
 
       If iRDMoving <> iRDTarget Then
         If m_HierarchicalParentColumn = "" AndAlso m_HierarchicalLocalOrderColumn = "" Then
