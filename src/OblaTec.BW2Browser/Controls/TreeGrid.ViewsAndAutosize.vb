@@ -673,10 +673,12 @@ Partial Public Class TreeGrid
     ''' Raise <c>SelectionChanged</c> event and do not call <c>SelectItem</c> if SelectItem is False or if has Shift or Control Key pressed
     ''' </summary>
     Private Sub SelectCurrentRow(ByVal Index As Integer, ByVal Optional ShiftPressed As Boolean = False, ByVal Optional ControlPressed As Boolean = False, ByVal Optional RightClick As Boolean = False, ByVal Optional SelectItem As Boolean = True)
+        Dim WasActive As Boolean = m_Active
+        Dim WasDontRaise As Boolean = m_DontRaiseQueryMenuItemEventOnCurrentIndexChanged
         Try
             m_Active = False
             ' The current-index change below must not raise the query-menu event. Both flags are
-            ' reset in Finally.
+            ' restored to their previous values in Finally.
             m_DontRaiseQueryMenuItemEventOnCurrentIndexChanged = True
             If MultiSelect Then
                 BeforeSelectCurrentRow(ShiftPressed, ControlPressed, Index, RightClick)
@@ -701,8 +703,8 @@ Partial Public Class TreeGrid
             If SelectItem AndAlso (Not MultiSelect OrElse (Not ShiftPressed AndAlso Not ControlPressed)) Then Me.SelectItem(m_Table.CurrentRowIndex) Else RaiseSelectionChangedEvent()
             RefreshSelectionMenuItemEnabled()
         Finally
-            m_Active = True
-            m_DontRaiseQueryMenuItemEventOnCurrentIndexChanged = False
+            m_Active = WasActive
+            m_DontRaiseQueryMenuItemEventOnCurrentIndexChanged = WasDontRaise
         End Try
     End Sub
 
