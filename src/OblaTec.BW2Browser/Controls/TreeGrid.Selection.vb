@@ -139,7 +139,7 @@ Partial Public Class TreeGrid
                                 FirstRow = False
                                 m_Table.CurrentRowIndex = RowIndex
                             End If
-                        ElseIf Value Is CurrentRow Then
+                        ElseIf Object.Equals(Value, CurrentRow) Then
                             m_Table.CurrentRowIndex = RowIndex
                         End If
                     End If
