@@ -307,6 +307,7 @@ Namespace Controls
 									Else
 										If Me.m_ScrollH.Visible Then Me.m_ScrollH.Value = Me.m_ScrollH.Max
 									End If
+									Me.StartEdit(True, False, Nothing, False)
 									Exit For
 								End If
 							End If
@@ -545,7 +546,7 @@ Namespace Controls
 			' keeping the grid lines visible.
 			Dim r As New Rectangle(Me.m_CellHeader.m_Rect.Left + 1, Me.m_CellRow.m_Rect.Top + 1, Me.m_CellHeader.m_Rect.Width - 2, Me.m_CellRow.m_Rect.Height)
 			If Me.m_Style = StyleTypes.Hierarchical AndAlso Me.m_CellHeader.m_Indent Then
-				If Me.m_DrawingStyle <> DrawingStyleTypes.Outlook OrElse Me.m_DrawingStyle <> DrawingStyleTypes.OutlookBigIcons Then
+				If Me.m_DrawingStyle <> DrawingStyleTypes.Outlook AndAlso Me.m_DrawingStyle <> DrawingStyleTypes.OutlookBigIcons Then
 					' In Hierarchical style, indented columns push the editor right by the node's
 					' indentation and narrow it by the same amount.
 					Dim indention As Int32 = Me.GetRowIndention(Me.m_CellRow.m_Node.Level)
