@@ -543,9 +543,9 @@ TermineStopEdit:
             Else
                 If ValueInDB IsNot Nothing Then
                     If IsNumeric(ValueInDB) Then
-                        ' Numeric cells use 0 or less as one state and above 0 as the other; the
+                        ' Numeric cells use 0 as one state and any other value as the other; the
                         ' toggle writes -1 or 0.
-                        If CInt(ValueInDB) <= 0 Then
+                        If CInt(ValueInDB) = 0 Then
                             m_Table.SetValue(m_CellRow.m_Node.DataLink, m_CellHeader.m_FieldIndex, CInt(-1))
                         Else
                             m_Table.SetValue(m_CellRow.m_Node.DataLink, m_CellHeader.m_FieldIndex, CInt(0))
@@ -626,7 +626,7 @@ TermineStopEdit:
 
                 If ValueInDB IsNot Nothing Then
                     If IsNumeric(ValueInDB) Then
-                        If CInt(ValueInDB) <= 0 Then
+                        If CInt(ValueInDB) = 0 Then
                             Return CInt(-1)
                         Else
                             Return CInt(0)
