@@ -131,7 +131,7 @@ Namespace Controls
 
             For Each fc As Grid.Filters.FilterControl In m_FilterControls
                 fc.Width(Size.Width) = Size.Width
-                fc.Control.Position = New Point(fc.Control.Position.X + m_FiltersLeftBorder, fc.m_Top + m_FiltersUpperBorder)
+                fc.Control.Position = New Point(fc.Control.Position.X, fc.m_Top + m_FiltersUpperBorder)
             Next
 
             If (IsInChartMode()) Then
