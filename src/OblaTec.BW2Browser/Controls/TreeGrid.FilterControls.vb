@@ -57,7 +57,7 @@ Namespace Controls
                 For Each FilterControl As Object In m_FilterControls
                     curFilter = CType(FilterControl, Grid.Filters.FilterControl)
                     If curFilter.Type = Grid.Filters.FilterControl.FilterType.Field Then
-                        If m_Table.Columns(curFilter.Field) OrElse String.Equals(curFilter.Field, "all columns", StringComparison.InvariantCulture) Then
+                        If m_Table.Columns(curFilter.Field) OrElse String.Equals(curFilter.Field, "all columns", StringComparison.InvariantCultureIgnoreCase) Then
                             ' Normally the filter compares the entered text. For a Browse column
                             ' whose filter has a BrowseGUID, the property GUID is compared
                             ' instead.
