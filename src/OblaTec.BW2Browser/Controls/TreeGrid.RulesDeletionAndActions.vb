@@ -200,17 +200,17 @@ Namespace Controls
               ' "getitemidbyguid(abc)", sindex is 16, the first ")" is at 19, and the length is 3,
               ' giving "abc". This assumes "(" follows the marker directly and the first ")" in
               ' the string closes it.
+              Try
               Dim sindex As Integer = sValue.IndexOf("getitemidbyguid") + 16
               Dim eindex As Integer = sValue.IndexOf(")") - sindex
 
               Dim itemGuid As String = sValue.Substring(sindex, eindex)
 
-              Try
                 Dim itemid As Long = m_Portal.GetItemIDbyGUID(itemGuid)
                 Dim itemcaption As String = m_Portal.Cache.GetItemText(itemid, m_FormatRule.Header(True).m_TranslateFormat)
                 props("RuleValue2").Value = itemcaption
               Catch ex As Exception
-
+                props("RuleValue2").Value = Nothing
               End Try
             Else
               props("RuleValue2").Value = Nothing
@@ -509,7 +509,7 @@ Namespace Controls
       Try
         Dim openStyle As BusinessItem.OpenStyle = BusinessItem.OpenStyle.Normal
 
-        If boi.ActionInfos.KeyExists(Key) Then
+        If boi IsNot Nothing AndAlso boi.ActionInfos.KeyExists(Key) Then
           openStyle = boi.ActionInfos.Item(Key).OpenStyle
         End If
         ' Read-only mode overrides the open style configured for the action.
@@ -596,7 +596,7 @@ Namespace Controls
             ' none matches, the selection is left as it was.
             RefreshDataInner(False, True)
             For i As Integer = 0 To m_Table.RowCount - 1
-              If CType(m_Table.GetValue(i, m_IDColumn), Long) = ni.ID Then
+              If ni IsNot Nothing AndAlso CType(m_Table.GetValue(i, m_IDColumn), Long) = ni.ID Then
                 SelectCurrentRow(i, False, False, False, True)
                 Exit For
               End If
