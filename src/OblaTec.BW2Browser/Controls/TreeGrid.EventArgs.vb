@@ -1235,10 +1235,18 @@ Namespace Controls
 
             ''' <summary>
             ''' A failed search is never retried. DataAvailable is not reached on this path, so the
-            ''' input is left without new suggestions and is not resolved here.
+            ''' failure is traced here and the input is resolved with an empty suggestion list.
             ''' </summary>
             Public Sub DataRequestFailed(ByVal AsyncGetTableProvider As AsyncGetTableProvider, ByVal customObject As Object, ByVal ex As Exception, ByRef retry As Boolean) Implements IAsyncGetTableConsumer.DataRequestFailed
                 retry = False
+                If Me.m_grid Is Nothing OrElse Me.m_grid.Disposed Then
+                    Exit Sub
+                End If
+                Me.m_grid.m_Portal.Trace.BW2Trace(ex, Me.m_grid)
+                Dim input As InputMenuItem.TextChanged = CType(customObject, InputMenuItem.TextChanged)
+                input.ListItems = New OblaTec.BW2Browser.Tools.ListItems(False)
+                input.ResultsCount = 0
+                input.Resolve()
             End Sub
 
             Public Event Disposed As IAsyncGetTableConsumer.DisposedEventHandler Implements IAsyncGetTableConsumer.Disposed
