@@ -150,7 +150,7 @@ Namespace Controls
 
 
                         Me.Skin.ControlSkin.DrawBorder(Draw, New Rectangle(0, 0, w, Me.Size.Height), ControlState.Normal, BorderStyle.BorderNone)
-                        Me.Skin.ControlSkin.DrawBorder(Draw, New Rectangle(0, SkinTop, w, Me.Size.Height), ControlState.Normal)
+                        Me.Skin.ControlSkin.DrawBorder(Draw, New Rectangle(0, SkinTop, w, Me.Size.Height - SkinTop), ControlState.Normal)
                     End If
                 End If
             Catch ex As Exception
@@ -579,23 +579,27 @@ Namespace Controls
             Dim PicToDraw As Bitmap = Nothing
             Dim TextToDraw As String = ""
             Dim ColumnHeaderToDraw As Grid.TGHeaders.TGHeader = Nothing
+            Dim ColumnIndexToDraw As Integer = 0
 
             'For all columns : first col to vertically show the icon
             For j As Integer = 0 To m_VisibleColumnsHeaders.Count - 1
                 Dim ColumnHeader As Grid.TGHeaders.TGHeader = m_VisibleColumnsHeaders(j)
                 If PicToDraw Is Nothing AndAlso ColumnHeader.m_PictureBehaviour <> PictureBehaviour.none Then
                     ColumnHeaderToDraw = ColumnHeader
+                    ColumnIndexToDraw = j
                     PicToDraw = GetPicture(ColumnHeader, RowHeader)
                 Else
                     ' A prefix icon column can still replace a picture found earlier while no text
                     ' has been found yet. The loop stops once both a picture and text are set.
                     If (PicToDraw Is Nothing OrElse TextToDraw = "") AndAlso ColumnHeader.PrefixIconColumn IsNot Nothing Then
                         ColumnHeaderToDraw = ColumnHeader
+                        ColumnIndexToDraw = j
                         PicToDraw = GetPrefixPicture(ColumnHeader, RowIndex)
                         Dim ValueMod As Object = m_Table.GetValue(RowIndex, ColumnHeader.m_FieldIndex)
                         TextToDraw = GetFormattedText(ValueMod, ColumnHeader.ValueFormat(False), -1, False)
                     ElseIf TextToDraw = "" Then
                         ColumnHeaderToDraw = ColumnHeader
+                        ColumnIndexToDraw = j
                         Dim ValueMod As Object = m_Table.GetValue(RowIndex, ColumnHeader.m_FieldIndex)
                         TextToDraw = GetFormattedText(ValueMod, ColumnHeader.ValueFormat(False), -1, False)
                     End If
@@ -609,7 +613,7 @@ Namespace Controls
             End If
 
             Dim AdditionalFormats() As Grid.Formatting.DataRowFormat = GetAdditionalFormats(RowHeader.m_Node, ColumnHeaderToDraw, Rules, Nothing)
-            Dim PosHorz As OblaTec.BW2Browser.Controls.Grid.Formatting.BorderFormat.BorderDrawPos = GetHorizontalPosition(ColumnHeaderToDraw.m_FieldIndex)
+            Dim PosHorz As OblaTec.BW2Browser.Controls.Grid.Formatting.BorderFormat.BorderDrawPos = GetHorizontalPosition(ColumnIndexToDraw)
             Dim r As Grid.Formatting.FormatRenderer = m_Formatting.GetCellRenderer(ColumnHeaderToDraw.m_Node, RowHeader.m_Node, AdditionalFormats)
 
             Dim w As Integer = m_DataRect.Width
