@@ -283,7 +283,7 @@ Partial Public Class TreeGrid
                     If drawIndent Then
                         ' Uses the second-to-last indention entry; an array with upper bound 3
                         ' uses index 2.
-                        x = m_DataRect.Left + GetRowIndention(m_RowIndentions.GetUpperBound(0) - 1) - 1
+                        x = GetRowIndention(m_RowIndentions.GetUpperBound(0) - 1) - 1
                     End If
                     Dim rect As New Rectangle(m_DataRect.Left, visCol.m_Rect.Top, x, visCol.m_Rect.Height)
                     Skin.ControlSkin.DrawHeaderBackground(Draw, rect, ControlState.Normal, 0, HeaderSubType.Grid, "")
