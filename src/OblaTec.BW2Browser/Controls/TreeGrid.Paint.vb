@@ -298,9 +298,10 @@ Partial Public Class TreeGrid
                 ' when the string does not fit.
                 Dim RectText As RectangleF = New RectangleF(TextPos.X, TextPos.Y, textWidth + 10, 16)
 
-                Dim sf As StringFormat = New StringFormat(StringFormatFlags.LineLimit)
-                sf.Trimming = StringTrimming.EllipsisCharacter
-                g.DrawString(Text, Font, FontBrush, RectText, sf)
+                Using sf As StringFormat = New StringFormat(StringFormatFlags.LineLimit)
+                    sf.Trimming = StringTrimming.EllipsisCharacter
+                    g.DrawString(Text, Font, FontBrush, RectText, sf)
+                End Using
             End If
         Finally
             ' ResetClip clears any clip the caller had set on g, not only the one set here.
