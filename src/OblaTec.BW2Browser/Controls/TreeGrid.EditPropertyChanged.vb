@@ -418,14 +418,16 @@ Namespace Controls
 					Case "OLAPMixingRatio"
 						' The mixing ratio is accepted only in OLAP style and only when it differs
 						' from the current value.
-						If m_Style <> StyleTypes.OLAP OrElse m_OLAPMixingRatio = CByte(NewValue) Then Return
-						m_OLAPMixingRatio = CByte(NewValue)
-						If m_OLAPMixingRatio < 0 Then
+						If m_Style <> StyleTypes.OLAP OrElse m_OLAPMixingRatio = CInt(NewValue) Then Return
+						Dim NewRatio As Integer = CInt(NewValue)
+						If NewRatio < 0 Then
 							EditItem.Properties("OLAPRowsAlpha").Value = 0
 							m_OLAPMixingRatio = 0
-						ElseIf m_OLAPMixingRatio > 255 Then
+						ElseIf NewRatio > 255 Then
 							EditItem.Properties("OLAPRowsAlpha").Value = 255
 							m_OLAPMixingRatio = 255
+						Else
+							m_OLAPMixingRatio = CByte(NewRatio)
 						End If
 						InitOlapDatarowFormats()
 						Refresh()
@@ -678,7 +680,7 @@ Namespace Controls
 						If m_FormatFilter Is Nothing OrElse m_FillFormatFilter Then Return
 						m_FormatFilter(Size.Width) = CInt(NewValue)
 						' The on-screen position adds m_FiltersLeftBorder to the stored X value.
-						m_FormatFilter.Control.Position = New Point(m_FormatFilter.Control.Position.X + m_FiltersLeftBorder, m_FormatFilter.Control.Position.Y)
+						m_FormatFilter.Control.Position = New Point(m_FormatFilter(Size.Width) + m_FiltersLeftBorder, m_FormatFilter.Control.Position.Y)
 					Case "FilterPosition.Y"
 						If m_FormatFilter Is Nothing OrElse m_FillFormatFilter Then Return
 						m_FormatFilter.m_Top = CInt(NewValue)
