@@ -524,7 +524,7 @@ Public MustInherit Class WindowsWrapperControl
 		Set(value As Boolean)
 			If m_AutoAdjustBackColor <> value Then
 				m_AutoAdjustBackColor = value
-				BackColor = GetBackColor()
+				CurrentBackColor = GetBackColor()
 			End If
 		End Set
 	End Property
