@@ -33,13 +33,14 @@ Public Class Credentials
     Public Sub Load()
 
         m_CredentialCache = New CredentialCache
+        Dim fs As FileStream = Nothing
 
         Try
             If Not File.Exists(m_filepath) Then Exit Sub
 
             Dim pv As New Security.CryptoProvider
 
-            Dim fs As New FileStream(m_filepath, FileMode.Open, FileAccess.Read)
+            fs = New FileStream(m_filepath, FileMode.Open, FileAccess.Read)
             Dim br As New BinaryReader(fs)
             Dim L As Integer = br.ReadInt32
             Dim Data(L - 1) As Byte
@@ -78,6 +79,8 @@ Public Class Credentials
             fs.Close()
 
         Catch
+        Finally
+            If fs IsNot Nothing Then fs.Close()
         End Try
 
     End Sub
