@@ -320,15 +320,16 @@ Namespace Products
                         If lineIdsToOverwrite?.Count > 0 Then
                             Dim whereClause As String = TextConverter.Join(lineIdsToOverwrite.ToArray(), ",")
                             Dim getDeletedReqNoteIds As String = "SELECT ProductVariantDemandItem_ID FROM terpProductsVariantsDemandsItems "
-                            ' No status filter: for every line the user chose to overwrite, all of
-                            ' its requisition notes are deleted, closed ones included, and
-                            ' regenerated below.
+                            ' For every line the user chose to overwrite, its open requisition
+                            ' notes are deleted and regenerated below; closed ones stay.
                             getDeletedReqNoteIds &= "WHERE ProductVariantDemandItem_AssemblingDocumentItem_ID IN (" & whereClause & ")"
                             ' The select is queued before the delete so that result set
                             ' DeletedReqNoteIds still holds the IDs the server event below
                             ' iterates over. Keep this order.
-                            dbs.AddSelect("DeletedReqNoteIds", getDeletedReqNoteIds)
-                            dbs.AddDeleteItemsUnchecked(getDeletedReqNoteIds, Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64"))
+                            dbs.AddSelect("DeletedReqNoteIds", getDeletedReqNoteIds & " AND ProductVariantDemandItem_BOID = @1 AND ProductVariantDemandItem_Status_Dimension_ID <> @2", Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64"), closedDemandStatusId)
+                            dbs.AddIf(DBCondition.NonEmpty, "DeletedReqNoteIds")
+                            dbs.AddDeleteItemsUnchecked("SELECT ProductVariantDemandItem_ID FROM terpProductsVariantsDemandsItems WHERE ProductVariantDemandItem_ID IN ([{ForEach.ResultSet.DeletedReqNoteIds.ProductVariantDemandItem_ID}])", Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64"))
+                            dbs.AddEndIf()
                             'BEGIN M13-4215
                             Portal.CurrentInstance.PostServerEvent(dbs, ServerEventEnum.DeleteEvent, "[{ForEach.ResultSet.DeletedReqNoteIds.ProductVariantDemandItem_ID}]",
                                                             CStr(Portal.CurrentInstance.GetItemIDbyGUID("66c94855-c8b0-4d1c-a9bd-0e6f43237f64")), Long.MaxValue, Long.MaxValue,
