@@ -124,4 +124,20 @@ Public Class ReportTests
                          engine.ActiveReportReportBinder.Document.InnerDocument.Pages(0).Text.Split({vbCrLf, vbLf}, StringSplitOptions.None))
         End Using
     End Sub
+
+    ''' <summary>A check-in whose upload fails keeps the layout the user edited locally.</summary>
+    <Fact>
+    Public Sub AFailedCheckInKeepsTheLocalLayout()
+        LoggedInPortal.Begin()
+        Using Report(GetType(OblaTec.BusinessSuite.Accounts.AccountSearch), GetType(ActiveReport.DataBinder), "", "", "<Report/>")
+        End Using
+        Dim file As String = ReportEngine.GetLocalFolder(LoggedInPortal.Portal()) & ReportGuid & ".rpx"
+        For Each name As String In {file, file.Replace("\"c, "/"c)}
+            Directory.CreateDirectory(Path.GetDirectoryName(name))
+            IO.File.WriteAllText(name, "<Report Name=""Edited""/>")
+        Next
+        ' The report item is not in the database, so opening it for the upload fails.
+        ReportManager.CheckIn(LoggedInPortal.OpenedItem(1, 0), ReportGuid)
+        Assert.True(IO.File.Exists(file.Replace("\"c, "/"c)))
+    End Sub
 End Class
