@@ -45,4 +45,19 @@ Public Class BusinessItemTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A copy is filled from the item's straight table, which holds a colour as the text
+    ''' "alpha,red,green,blue" that the copy reads back.
+    ''' </summary>
+    <Fact>
+    Public Sub TheTableACopyIsFilledFromHoldsTheColour()
+        LoggedInPortal.Begin()
+        Dim bi = LoggedInPortal.OpenedItem(17100, 5)
+        Dim colour = bi.Properties.Add("Task_Colour", BusinessProperty.BusinessPropertyDataTypeEnum.tColor)
+        colour.m_AddedByCode = False
+        colour.m_Value = Color.FromArgb(255, 10, 20, 30)
+        Dim t = CType(GetType(BusinessItem).GetMethod("WriteStraightToTable", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(bi, Nothing), Tools.Table)
+        Assert.Equal("255,10,20,30", CStr(t.GetValue(0, "Task_Colour")))
+    End Sub
+
 End Class
