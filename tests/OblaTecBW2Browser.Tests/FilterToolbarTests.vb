@@ -17,4 +17,16 @@ Public Class FilterToolbarTests
             item.Close()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' A date range filter whose range is set again with the start cleared keeps only the new end:
+    ''' the old start bound no longer restricts the grid.
+    ''' </summary>
+    <Fact>
+    Public Sub ADateRangeSetAgainWithoutAStartKeepsOnlyTheEnd()
+        Dim sf As New BusinessObjects.SimpleSQLFilter With {.Datatype = BusinessObjects.FilterDatatype.Date}
+        FilterToolbar.SetRangeValues(sf, #1/1/2024#, #1/31/2024#)
+        FilterToolbar.SetRangeValues(sf, Nothing, #2/29/2024#)
+        Assert.Equal(";" & #2/29/2024#.Ticks, sf.ExtKey)
+    End Sub
 End Class
