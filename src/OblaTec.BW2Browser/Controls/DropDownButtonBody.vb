@@ -100,7 +100,7 @@ Namespace Controls
 
                 Skin.ControlSkin.DrawMenuItemBackground(Draw, m_HoverRectangle, Item.SubStyle, m_Bar.DefaultItemSubStyle, buttonState)
 
-                Skin.ControlSkin.DrawMenuItemBorder(Draw, New Rectangle(Nothing, Size), Size.Width - m_DropDownIconWidth, 0, m_DropDownIconWidth, Size.Height, Item.SubStyle, m_Bar.DefaultItemSubStyle, ControlState.Hover)
+                Skin.ControlSkin.DrawMenuItemBorder(Draw, New Rectangle(Nothing, Size), Size.Width - m_DropDownIconWidth, 0, Size.Width - m_DropDownIconWidth, Size.Height, Item.SubStyle, m_Bar.DefaultItemSubStyle, ControlState.Hover)
 
             End If
             If Not Item.Enabled OrElse Not m_Bar.Enabled Then
