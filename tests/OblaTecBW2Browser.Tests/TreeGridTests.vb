@@ -1,0 +1,37 @@
+Imports System.Reflection
+Imports System.Runtime.Serialization
+Imports OblaTec.BW2Browser.Controls
+Imports OblaTec.BW2Browser.Controls.Grid
+Imports OblaTec.BW2Browser.Tools
+
+Public Class TreeGridTests
+
+    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+
+    ''' <summary>
+    ''' A hierarchical grid's average column: the parent of a leaf (20) and of a child whose own
+    ''' child holds 10 shows (10 + 20) / 2. (The grid is made without its constructor, which
+    ''' fails in SetFilterTopListItems on a list not made yet.)
+    ''' </summary>
+    <Fact>
+    Public Sub AParentAverageCountsAChildThatHasChildren()
+        Dim grid = CType(FormatterServices.GetUninitializedObject(GetType(TreeGrid)), TreeGrid)
+        Dim t As New Table()
+        t.Columns.Add("Amount", DataTypeEnum.tDecimal)
+        t.Rows.Add(4)
+        t.SetValue(2, "Amount", 10D)
+        t.SetValue(3, "Amount", 20D)
+        GetType(TreeGrid).GetProperty("m_Table", Flags).SetValue(grid, t)
+        Dim nodes As New TGNodes(20, grid)
+        nodes.Add(0, "1", 0)
+        nodes.Add("1", "2", 1)
+        nodes.Add("2", "3", 2)
+        nodes.Add("1", "4", 3)
+        GetType(TreeGrid).GetField("m_RowNodes", Flags).SetValue(grid, nodes)
+        Dim column As New TGHeaders.TGHeader(New TGHeaders(grid, True))
+        GetType(TGHeaders.TGHeader).GetField("m_FieldName", Flags).SetValue(column, "Amount")
+        column.m_CalculateAverage = True
+        Dim average = GetType(TreeGrid).GetMethod("SetLocalNumericValues", Flags).Invoke(grid, {column, nodes.Item("1")})
+        Assert.Equal(15D, CDec(average))
+    End Sub
+End Class
