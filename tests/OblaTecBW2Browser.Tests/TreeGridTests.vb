@@ -34,4 +34,30 @@ Public Class TreeGridTests
         Dim average = GetType(TreeGrid).GetMethod("SetLocalNumericValues", Flags).Invoke(grid, {column, nodes.Item("1")})
         Assert.Equal(15D, CDec(average))
     End Sub
+
+    ''' <summary>
+    ''' A click on the ticked picture of a numeric yes/no cell that holds -1 (as the click itself
+    ''' writes for yes) gives 0, not -1 again.
+    ''' </summary>
+    <Fact>
+    Public Sub AClickOnATickedNumericCellGivesNo()
+        Dim grid = CType(FormatterServices.GetUninitializedObject(GetType(TreeGrid)), TreeGrid)
+        Dim t As New Table()
+        t.Columns.Add("Done", DataTypeEnum.tInteger)
+        t.Rows.Add(1)
+        t.SetValue(0, "Done", -1)
+        GetType(TreeGrid).GetProperty("m_Table", Flags).SetValue(grid, t)
+        Dim nodes As New TGNodes(20, grid)
+        nodes.Add(0, "1", 0)
+        GetType(TreeGrid).GetField("m_RowNodes", Flags).SetValue(grid, nodes)
+        Dim headers As New TGHeaders(grid, True)
+        Dim column As New TGHeaders.TGHeader(headers) With {.m_DataType = DataTypeEnum.tInteger, .m_PictureBehaviour = TreeGrid.PictureBehaviour.TrueFalse, .m_Rect = New Rectangle(0, 0, 40, 20)}
+        Dim row As New TGHeaders.TGHeader(headers) With {.m_Node = nodes.Item("1"), .m_FieldIndex = 1, .m_Rect = New Rectangle(0, 0, 40, 20)}
+        GetType(TreeGrid).GetField("m_CellHeader", Flags).SetValue(grid, column)
+        GetType(TreeGrid).GetField("m_CellRow", Flags).SetValue(grid, row)
+        GetType(TreeGrid).GetField("m_BOIDColumn", Flags).SetValue(grid, "")
+        GetType(TreeGrid).GetField("m_PicTrue", Flags).SetValue(grid, New Bitmap(16, 16))
+        GetType(TreeGrid).GetField("m_PicFalse", Flags).SetValue(grid, New Bitmap(16, 16))
+        Assert.Equal(0, CInt(GetType(TreeGrid).GetMethod("GetDirectClickNewValue", Flags).Invoke(grid, {5, 5})))
+    End Sub
 End Class
