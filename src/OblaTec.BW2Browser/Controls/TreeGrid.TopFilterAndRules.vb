@@ -155,7 +155,7 @@ Partial Public Class TreeGrid
             If List = "" Then List = "20, 50, 100, 500, 1000, 5000, 10000, 20000, 50000, 100000"
         End If
 
-        m_FilterTop_List.Clear()
+        m_FilterTop_List?.Clear()
 
         Dim lngItems() As String = Split(List, ",")
         Dim lngListItems As New ListItems(False)
