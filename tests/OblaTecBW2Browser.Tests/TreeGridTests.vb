@@ -8,14 +8,18 @@ Public Class TreeGridTests
     Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
     ''' <summary>
-    ''' A form whose layout holds a grid opens, with the grid's top-records list filled from the
-    ''' built-in values.
+    ''' A form whose layout holds a grid opens with the grid built whole: its top-records list
+    ''' holds the built-in values, and a statement given to it checks out.
     ''' </summary>
     <Fact>
     Public Sub AFormWithAGridOpens()
         Dim item = FormWithControl.Show("TreeGrid")
         Try
-            Assert.Equal(10, CType(GetType(TreeGrid).GetProperty("m_FilterTop_List", Flags).GetValue(GridOf(item)), ListItems).Count)
+            Dim grid = GridOf(item)
+            Assert.Equal(10, CType(GetType(TreeGrid).GetProperty("m_FilterTop_List", Flags).GetValue(grid), ListItems).Count)
+            Assert.NotNull(GetType(TreeGrid).GetProperty("m_Views", Flags).GetValue(grid))
+            GetType(TreeGrid).GetField("m_SQL", Flags).SetValue(grid, "SELECT Task_ID, Task_Name FROM terpTasks")
+            Assert.Null(GetType(TreeGrid).GetMethod("CheckStatement", Flags).Invoke(grid, Nothing))
         Finally
             item.Close()
         End Try

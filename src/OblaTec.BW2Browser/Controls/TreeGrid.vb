@@ -173,20 +173,20 @@ Namespace Controls
     Private m_HierarchicalDefaultLevelColumn As String
     Private m_RowHeight As Integer
     Private m_ColumnHeaderHeight As Integer
-    Private m_RowNodes As TGNodes
+    Private m_RowNodes As New TGNodes(m_RowHeight, Me)
     Private m_LastRowNodeIndex As Integer
     Private m_RowIndentions() As Integer
     Private m_ColIndentions() As Integer
     Private m_ColWidth As Integer
-    Private m_ColNodes As TGNodes
+    Private m_ColNodes As New TGNodes(TGHeaders.TGHeader.m_DefaultWidth, Me)
     Private m_LastColNodeIndex As Integer
     Private m_OutlookStyleBIG_PicSize As Integer
     Private m_OutlookStyleBIG_RowHeight As Integer
     Private m_ColNodesWidths As New Hashtable
     Friend WithEvents m_App As Application
-    Friend m_Rules As TGRules
+    Friend m_Rules As New TGRules(Me)
     Private m_ListFilters As New Grid.Filters.ListFilters(Me)
-    Friend m_FilterControls As ArrayList
+    Friend m_FilterControls As New ArrayList
     Private m_FillFiltersControls As Boolean
     Private m_TopFilterSet As Boolean
     Private m_FilterLocal_Changed As Boolean
@@ -303,7 +303,7 @@ Namespace Controls
     Private m_PicAverage As System.Drawing.Bitmap
     Private m_PicTrue As System.Drawing.Bitmap
     Private m_PicFalse As System.Drawing.Bitmap
-    Private m_TranslatedPics As Dictionary(Of String, System.Drawing.Bitmap)
+    Private m_TranslatedPics As New Dictionary(Of String, System.Drawing.Bitmap)
     Private m_ShowFilters As Boolean
     Private m_ShowPool As Boolean
     Private m_ShowRowGC As Boolean
@@ -326,7 +326,7 @@ Namespace Controls
     Private m_FillFormatListFilter As Boolean
     Private m_ShowNotUsedAvailableFields As Boolean
     Private m_GotTableFirst As Boolean
-    Private m_EventControlGUIDs() As String
+    Private m_EventControlGUIDs() As String = New String() {}
     Private m_WrapperColumns As New TreeGridColumns(Me)
     Private m_WrapperRules As New TreeGridRules(Me)
     Friend m_Style As StyleTypes
@@ -350,7 +350,7 @@ Namespace Controls
     Private m_StreamPropertyDefinitionTable As Tools.Table
     Private m_WaitForFilter As Boolean
     Private m_MultiSelect As Boolean
-    Private m_EventControls() As Forms.Control
+    Private m_EventControls() As Forms.Control = New Forms.Control() {}
     Private m_DblClickEnabled As Boolean
     Private m_ClipMeasureToColumn As Boolean
     Private m_DefaultAsRestriction As Boolean
