@@ -25,6 +25,16 @@ Friend Module LoggedInPortal
     Friend ReadOnly Answers As New List(Of KeyValuePair(Of String, Table))
     ''' <summary>Every statement the client sent, in order.</summary>
     Friend ReadOnly Statements As New List(Of String)
+    ''' <summary>Every server event the client posted, in order.</summary>
+    Friend ReadOnly Events As New List(Of ServerEventInfo)
+
+    ''' <summary>The portal's server event service as it receives the client's events.</summary>
+    Private Class PostedEvents
+        Implements IServerEventService
+        Public Sub PostEvent(context As ServerEventContext, info As ServerEventInfo) Implements IServerEventService.PostEvent
+            Events.Add(info)
+        End Sub
+    End Class
 
     Friend Function Portal() As Portal
         If m_Portal Is Nothing Then
@@ -44,6 +54,8 @@ Friend Module LoggedInPortal
             SetField(p, "m_ConnectionType", GetType(Database))
             SetField(app, "m_portal", p)
             Nortavex.ContainerFactory.RegisterInstance(Of Portal)(Function(x) p)
+            ' As the client's start registers its server event service (part 011's Startup).
+            Nortavex.ContainerFactory.Register(Of PostedEvents, IServerEventService)()
             ' As the client's start registers it (part 011's Startup).
             Nortavex.ContainerFactory.Register(Of Nortavex.BW2Client.Extensions.Services.BusinessItemTextService, IBusinessItemTextService)()
             ' As 017's Startup registers it (an item's menus take their captions from it).
