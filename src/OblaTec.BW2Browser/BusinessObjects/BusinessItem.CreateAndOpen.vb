@@ -583,15 +583,12 @@ Namespace BusinessObjects
           ' exception propagates.
           If BR.m_Reserved Then
             Try
-              Dim ddbs As DBScript = Portal.CreateDBScript
-              Try
+              Using ddbs As DBScript = Portal.CreateDBScript
                 ddbs.AddBeginTransaction()
                 ddbs.AddCommitAllTransactionsOnExecute()
                 ddbs.AddUnlockItem(itemId, boi.ID)
                 ddbs.Execute()
-              Finally
-                ddbs.Dispose()
-              End Try
+              End Using
             Catch
             End Try
           End If
@@ -599,15 +596,12 @@ Namespace BusinessObjects
         Catch ex As Exception
           If (BR.m_Reserved) Then
             Try
-              Dim ddbs As DBScript = Portal.CreateDBScript
-              Try
+              Using ddbs As DBScript = Portal.CreateDBScript
                 ddbs.AddBeginTransaction()
                 ddbs.AddCommitAllTransactionsOnExecute()
                 ddbs.AddUnlockItem(itemId, boi.ID)
                 ddbs.Execute()
-              Finally
-                ddbs.Dispose()
-              End Try
+              End Using
             Catch
             End Try
           End If
