@@ -1191,7 +1191,9 @@ Public Class DBScript
 					value = msgIn.ReadBytes(length)
 				Case DataTypeEnum.tString
 					Dim strValue As String = msgIn.ReadString
-					If strValue.StartsWith("[{ResultSet.") AndAlso strValue.EndsWith("}]") Then
+					If Not conditionTrue Then
+						value = strValue
+					ElseIf strValue.StartsWith("[{ResultSet.") AndAlso strValue.EndsWith("}]") Then
 						strValue = strValue.Substring("[{ResultSet.".Length, strValue.Length - "[{ResultSet.".Length - 2)
 						Dim p() As String = strValue.Split(".".ToCharArray)
 						If p.Length = 2 Then

@@ -271,8 +271,9 @@ Namespace Database
         Public Sub AddCheck(ByVal checktype As CheckType, ByVal sqlSelect As String)
             If checktype = BW2Global.CheckType.Empty AndAlso m_portal.ServerVersion < 4 Then
                 AddCommand(New StringCommand("CHECK", CByte(checktype).ToString, "SELECT 1 AS res WHERE " & Me.SubstituteProperties(sqlSelect)))
+            Else
+                AddCommand(New StringCommand("CHECK", CByte(checktype).ToString, Me.SubstituteProperties(sqlSelect)))
             End If
-            AddCommand(New StringCommand("CHECK", CByte(checktype).ToString, Me.SubstituteProperties(sqlSelect)))
         End Sub
 
         Public Sub AddProcedureCall(ByVal resultKey As String, ByVal procName As String, ByVal params As List(Of KeyValuePair(Of String, Object)))
@@ -350,6 +351,7 @@ Namespace Database
             If dbScript.m_ClosedItemIds IsNot Nothing Then
                 If m_ClosedItemIds Is Nothing Then m_ClosedItemIds = New List(Of Nortavex.ObjectModel.ItemUniqueId)
                 m_ClosedItemIds.AddRange(dbScript.m_ClosedItemIds)
+                dbScript.m_ClosedItemIds = Nothing
             End If
             ' Sposta i server events con shift
             Dim shift As Integer = Me.m_ServerEvents.Count
@@ -1029,7 +1031,7 @@ Namespace Database
                             End If
 
                             query.Append(" END")
-                            Dim cmd As New StringCommand("SQLIGN", "DELETE FROM tbw2ItemsLocks WHERE ItemLock_Item_ID = " & closedItemId.Id)
+                            Dim cmd As New StringCommand("SQLIGN", query.ToString())
                             cmd.WriteTo(bw)
 
                         Next
