@@ -31,8 +31,9 @@ Public Class DefaultValueCache
 
 
     Public Function GetItemDefaultValue(BOGuid As String) As Long
-        If m_DefaultValueCacheKeys.ContainsKey(BOGuid) Then
-            Return GetValue(CLng(m_DefaultValueCacheKeys.Item(BOGuid)))
+        Dim Key As String = BOGuid.ToLower(CultureInfo.InvariantCulture)
+        If m_DefaultValueCacheKeys.ContainsKey(Key) Then
+            Return GetValue(CLng(m_DefaultValueCacheKeys.Item(Key)))
         End If
         Return 0
     End Function
