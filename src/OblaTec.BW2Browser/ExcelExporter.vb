@@ -398,7 +398,7 @@ Public Class ExcelExporter
             RowGroupsHeaders.AddRange(ColumnHeadings)
             ' Group columns come before data columns, as in the file, so each format hits its own
             ' column.
-            ExcelExportFormatColumns(xlTableSheet, RowGroupsHeaders, 1)
+            ExcelExportFormatColumns(xlTableSheet, RowGroupsHeaders, c.ColumnIndex)
 
             xlTableSheet.SelectCell(1, 1)
             xlWB.Application.Show()
