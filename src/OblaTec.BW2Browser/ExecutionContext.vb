@@ -194,14 +194,6 @@ Public Class ExecutionContext
 			Next
 		End If
 
-		'Add logs (warnings etc)
-		If m_listOfLogs Is Nothing = False Then
-			For Each s As String In m_listOfLogs
-				sb.AppendLine()
-				sb.Append(s)
-			Next
-		End If
-
 		Return sb.ToString()
 	End Function
 
