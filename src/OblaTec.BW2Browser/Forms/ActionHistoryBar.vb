@@ -743,7 +743,11 @@ Namespace Forms
               End If
               ' HideOnClick entries are removed after the open attempt, whether or not an item was
               ' opened.
-              If .HideOnClick Then RemoveHistoryEntry(m_MouseOverItemIndex)
+              If .HideOnClick Then
+                RemoveHistoryEntry(m_MouseOverItemIndex)
+                m_MouseOverRegion = MouseOverRegion.None
+                m_MouseOverItemIndex = -1
+              End If
             End With
           Case MouseOverRegion.Icon
 
