@@ -185,7 +185,7 @@ Namespace Forms
             End If
             'Make sure relative anchoring has no effect:
             m_RelativeWidth = Integer.MaxValue
-            m_RelativeHeight = Integer.MinValue
+            m_RelativeHeight = Integer.MaxValue
 
             'Old version.
             Dim RelativeLeft As Double = br.ReadDouble
