@@ -297,6 +297,7 @@ Public Class BalloonForm
                 RemoveHandler ctrl.SizeChanged, AddressOf Me.m_boxChain_UpdatePosition
                 RemoveHandler ctrl.VisibleChanged, AddressOf Me.m_boxChain_UpdatePosition
             Next
+            m_boxChain.Clear()
             ' The hidden flag is reset first so later Show calls are not suppressed by the
             ' previous field's state.
             m_TempInvisible = False
@@ -493,6 +494,11 @@ Public Class BalloonForm
             MyBase.OnClosed(e)
             ' Clearing the field unhooks the ancestor handlers before disposal.
             RelatedControl = Nothing
+            If Not m_RefreshTimerWin2000Bug Is Nothing Then
+                m_RefreshTimerWin2000Bug.Enabled = False
+                m_RefreshTimerWin2000Bug.Dispose()
+                m_RefreshTimerWin2000Bug = Nothing
+            End If
             MyBase.Dispose()
         Catch
             'Nothing
