@@ -387,15 +387,13 @@ Namespace Forms
 #Region " Layout"
 
         Public Overridable Sub ExportLayout(ByVal tw As System.Xml.XmlTextWriter, ByVal Context As ExportContext)
-            Dim i As Integer
-            If Context Is Nothing Then Exit Sub
-            For i = 0 To m_ContainerCount - 1
-                ' Only top-level containers are exported here, in array order rather than chain
-                ' order.
-                If m_Containers(i).Parent Is Nothing Then
-                    m_Containers(i).ExportLayout(tw, Context)
-                End If
-            Next
+            If Context Is Nothing OrElse m_FirstContainer < 0 Then Exit Sub
+            Dim C As Container = m_Containers(m_FirstContainer)
+            While Not C Is Nothing
+                ' Only top-level containers are exported here, in chain order.
+                C.ExportLayout(tw, Context)
+                C = C.NextContainer
+            End While
         End Sub
 
         Public Sub GetLayoutStream(ByRef Writer As System.IO.BinaryWriter)
