@@ -141,8 +141,11 @@ Namespace Forms
                 ' m_Leaving stays True while DeActivate handlers run, so Active reads False for
                 ' them. On the cancel path it is cleared first, so IgnoreDeActivate handlers still
                 ' see the control as active.
-                RaiseEvent DeActivate(Me, NextActive)
-                m_Leaving = False
+                Try
+                    RaiseEvent DeActivate(Me, NextActive)
+                Finally
+                    m_Leaving = False
+                End Try
                 Return True
             End If
         End Function
@@ -432,7 +435,7 @@ Namespace Forms
             Try
                 Me.OnMouseUp(x, y)
             Catch ex As Exception
-                Exit Sub
+                Me.TraceError(ex)
             End Try
         End Sub
 
@@ -529,6 +532,7 @@ Namespace Forms
                     Me.OnMouseWheel(Delta)
                 End If
             Catch ex As Exception
+                Me.TraceError(ex)
             End Try
         End Sub
         Protected Overridable Sub OnMouseWheel(ByVal Delta As Integer)
@@ -669,6 +673,8 @@ Namespace Forms
         End Function
 
 #Region "Context Help Form"
+        Private Shared ReadOnly m_ContextHelpBoldFont As New Font("Tahoma", 8, FontStyle.Bold)
+
         Private Sub ShowContextHelp()
             ' The balloon is created lazily through m_Portal, so the portal must be set before
             ' help is first shown.
@@ -702,7 +708,7 @@ Namespace Forms
             m_BalloonForm.RTFBox.SelectionBullet = False
 
             Dim standardFont As Font = m_BalloonForm.RTFBox.Font
-            Dim boldFont As Font = New Font("Tahoma", 8, FontStyle.Bold)
+            Dim boldFont As Font = m_ContextHelpBoldFont
 
             If TypeOf Me Is OblaTec.BW2Browser.Controls.InputControl Then
                 m_BalloonForm.Text = CType(Me, InputControl).CurrentCaption
@@ -853,6 +859,8 @@ Namespace Forms
             End If
         End Sub
 
+        Private Shared m_BalloonBoxIcon As String
+
         Public Function BalloonBox(ByVal text As String, Optional ByVal title As String = "", Optional ByVal icon As String = "msgbox2", Optional ByVal ReplaceTable As System.Collections.IDictionary = Nothing, Optional ByVal userobject As Object = Nothing) As BalloonForm
 
             ' Until the control has been visible once, no balloon is shown. Edit mode and a
@@ -885,9 +893,14 @@ Namespace Forms
 
                 ' One shared box serves all controls. AutoClose is set only when the box is
                 ' created.
+                If Not m_BalloonBox Is Nothing AndAlso m_BalloonBoxIcon <> icon Then
+                    m_BalloonBox.Close()
+                    m_BalloonBox = Nothing
+                End If
                 If m_BalloonBox Is Nothing Then
                     m_BalloonBox = New BalloonForm(m_Portal.Application, Me.GetIcon(icon), 500)
                     m_BalloonBox.AutoClose = True
+                    m_BalloonBoxIcon = icon
                 End If
 
                 Dim showBalloon As Boolean = True
@@ -958,6 +971,7 @@ Namespace Forms
             ' caused by the handlers themselves.
             If m_ControlInitState >= ControlInitState.Created AndAlso (Not m_InResize) Then
                 m_InResize = True
+                Try
                 If Not m_InhibitRaiseEvents Then
                     ' The event runs before OnResize, and both receive the geometry ByRef, so
                     ' either can change the final position and size. m_InhibitRaiseEvents
@@ -969,7 +983,9 @@ Namespace Forms
                 Catch ex As Exception
                     Me.TraceError(ex)
                 End Try
-                m_InResize = False
+                Finally
+                    m_InResize = False
+                End Try
             End If
         End Sub
 
