@@ -765,9 +765,9 @@ Partial Public Class Control
         Dim c1() As Control
         If Ctrls Is Nothing Then
             If m_Parent IsNot Nothing Then
-                ReDim c1(m_ChildCount - 1)
-                For i = 0 To m_ChildCount - 1
-                    c1(i) = m_Children(i)
+                ReDim c1(m_Parent.m_ChildCount - 1)
+                For i = 0 To m_Parent.m_ChildCount - 1
+                    c1(i) = m_Parent.m_Children(i)
                 Next
             Else
                 Dim p As Page
