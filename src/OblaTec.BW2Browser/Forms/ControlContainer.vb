@@ -1010,6 +1010,7 @@ Namespace Forms
                 Finally
                     dashedPen.Dispose()
                     dkpStart.Dispose()
+                    dkpTest.Dispose()
                     fTest.Dispose()
                 End Try
             End If
@@ -2216,6 +2217,7 @@ Namespace Forms
                                 End If
                             Next i
                             CType(FormHost.SelectedControl, Control).m_Z = mz + 1
+                            Me.m_AddingControl = False
                         End If
 
                         ' The dragged size becomes the control's OriginalSize.
@@ -2467,6 +2469,7 @@ Namespace Forms
                     Me.m_Box.Invalidate()
                     Me.m_InBoxResize = False
                 Catch
+                    Me.m_InBoxResize = False
                 End Try
             End If
         End Sub
@@ -2805,7 +2808,7 @@ Namespace Forms
                     Me.SetLayoutStream(MSR)
                     MSR.Close()
                     MS.Close()
-                    If Not Me.m_Host.SettingLayout Then
+                    If Me.m_Host Is Nothing OrElse Not Me.m_Host.SettingLayout Then
                         Me.Refresh()
                     End If
                 Else
@@ -2957,13 +2960,15 @@ Namespace Forms
             MS = New MemoryStream()
             MSW = New BinaryWriter(MS)
             Me.m_PatternSaving = True
-            Me.GetLayoutStream(MSW)
+            Try
+                Me.GetLayoutStream(MSW)
 
-            Me.SavePattern(MS.ToArray)
-
-            MSW.Close()
-            MS.Close()
-            Me.m_PatternSaving = False
+                Me.SavePattern(MS.ToArray)
+            Finally
+                MSW.Close()
+                MS.Close()
+                Me.m_PatternSaving = False
+            End Try
         End Sub
 
         ''' <summary>
