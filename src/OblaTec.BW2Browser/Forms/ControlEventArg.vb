@@ -95,7 +95,8 @@ Namespace Forms
             If Not (m_Args Is Nothing) Then
                 Dim ar As IEnumerator = m_Args.Keys.GetEnumerator
                 While ar.MoveNext
-                    s = s & CType(ar.Current, String) & " - " & m_Args.Item(ar.Current).GetType.FullName & ControlChars.NewLine
+                    Dim v As Object = m_Args.Item(ar.Current)
+                    s = s & CType(ar.Current, String) & " - " & If(v Is Nothing, "Nothing", v.GetType.FullName) & ControlChars.NewLine
                 End While
             End If
             Return s
@@ -108,12 +109,16 @@ Namespace Forms
         Public Overrides Function ToString() As String
             Dim s As String = ""
             If Not (m_Args Is Nothing) Then
+                Dim Keys As Object() = New Object(m_Args.Count - 1) {}
+                m_Args.Keys.CopyTo(Keys, 0)
                 Dim Names As String() = New String(m_Args.Count - 1) {}
-                m_Args.Keys.CopyTo(Names, 0)
-                Array.Sort(Names)
+                For i As Integer = 0 To Keys.GetUpperBound(0)
+                    Names(i) = Convert.ToString(Keys(i))
+                Next
+                Array.Sort(Names, Keys)
                 For i As Integer = 0 To Names.GetUpperBound(0)
                     If i > 0 Then s &= ", "
-                    s &= Names(i) & "=" & TextConverter.ObjectToString(m_Args.Item(Names(i)))
+                    s &= Names(i) & "=" & TextConverter.ObjectToString(m_Args.Item(Keys(i)))
                 Next
             End If
             Return Name & " {" & Me.GetType.Name & "} (" & s & ")"
