@@ -417,6 +417,11 @@ Namespace Forms
 			' Already visible: nothing moves, so a repeated call cannot shift the controls twice.
 			If Visible Then Exit Sub
 
+			If Not m_hiddenWithRearrange Then
+				Visible = True
+				Exit Sub
+			End If
+
 			Visible = True
 			Dim pos As Point = Position
 			Dim ctrlSize As Size = Size
@@ -486,12 +491,14 @@ Namespace Forms
 
 			m = GetMenus()
 
-			If m.KeyExists(Name) Then
-				Dim item As Tools.MenuItem = m(Name)
+			If m.KeyExists(Key) Then
+				Dim item As Tools.MenuItem = m(Key)
+				Return item
 			Else
-				m.Add(Name)
+				m.Add(Key)
 			End If
 
+			Return m(Key)
 		End Function
 
 		Friend Function CompareTo(obj As Object) As Integer
@@ -543,7 +550,9 @@ Namespace Forms
 				End If
 
 				pl = CType(Math.Min(m_Protector.m_Roles.Protection(Me.m_Container.BusinessItem, Nothing), pl), RoleProtector.ProtectionLevel)
-				m_Protection = pl
+				If Not m_Container.InEditmode Then
+					m_Protection = pl
+				End If
 				CheckReadOnly()
 			End If
 		End Sub
@@ -868,7 +877,7 @@ Namespace Forms
 
 			' The clip is widened back to the whole control, so OnPaint can draw over the children
 			' painted just before it.
-			g.Clip = New Region(DrawingRectangle)
+			g.SetClip(DrawingRectangle)
 
 			Try
 				OnPaint(g)
