@@ -51,8 +51,14 @@ Namespace Forms
             End Try
 
             Dim t As System.Type
-            For Each t In l.GetTypes
-                If GetType(Control).IsAssignableFrom(t) AndAlso Not t.IsAbstract Then
+            Dim types() As System.Type
+            Try
+                types = l.GetTypes
+            Catch ex As ReflectionTypeLoadException
+                types = ex.Types
+            End Try
+            For Each t In types
+                If t IsNot Nothing AndAlso GetType(Control).IsAssignableFrom(t) AndAlso Not t.IsAbstract Then
                     ' The short name is the last dot segment, so
                     ' "OblaTec.BW2Browser.Forms.FormHost" gives "FormHost".
                     Dim p() As String = Split(t.FullName, ".")
@@ -210,7 +216,7 @@ Namespace Forms
             End If
 
             Dim ctrl As Control
-            If Me.m_Types(n).ToString = "Forms.FormHost" Then
+            If Me.m_Types(n).ToString.EndsWith("Forms.FormHost") Then
                 ctrl = New FormHost(Parent.Container, Nothing)
                 'control is added, so no need to to Container.AddControl(this)
             ElseIf Me.m_Types(n).ToString.EndsWith("Forms.DashBoardHost") Then
