@@ -220,7 +220,7 @@ Namespace Forms
     Protected Overrides Sub OnMouseUp(ByVal x As Integer, ByVal y As Integer)
       MyBase.OnMouseUp(x, y)
       ' The toggle depends only on the release being inside the button, wherever the press began.
-      If m_CollapseButtonRect.Contains(x, y) Then
+      If m_ShowCollapsedButton AndAlso m_CollapseButtonRect.Contains(x, y) Then
         Expanded = Not Expanded
       End If
       m_Pressed = False
