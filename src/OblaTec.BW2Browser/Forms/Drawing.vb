@@ -52,7 +52,7 @@ Namespace Forms
                 m_Bmp.Dispose()
             End If
 
-            If m_Graphics IsNot Nothing Then
+            If m_Graphics IsNot Nothing AndAlso m_Graphics IsNot m_ParentGraphics Then
                 m_Graphics.Dispose()
             End If
 
@@ -75,6 +75,7 @@ Namespace Forms
                 ' parent coordinates. After the translation, callers draw from (0,0) just as on
                 ' the memory bitmap. Swapping the two calls would offset the clip by Position.
                 m_Graphics = ParentGraphics
+                m_ParentGraphics = ParentGraphics
                 m_Graphics.SetClip(New Rectangle(Position, Size))
                 m_Graphics.TranslateTransform(Position.X, Position.Y)
             End If
@@ -82,7 +83,7 @@ Namespace Forms
             ' A brush made here is marked as owned, so the Brush setter and Dispose release it. An
             ' empty BackColor leaves the current Brush in place.
             If Not m_BackColor.IsEmpty Then
-                m_Brush = New SolidBrush(m_BackColor)
+                Brush = New SolidBrush(m_BackColor)
                 m_IsMyBrush = True
             End If
 
@@ -178,7 +179,7 @@ Namespace Forms
 
             If Text <> "" Then
                 Try
-                    m_Graphics.MeasureString(Text, m_Font, Clip, StringFormat, 0, Lines)
+                    m_Graphics.MeasureString(Text, Font, Clip, StringFormat, 0, Lines)
                 Catch ex As Exception
                     Lines = 0
                 End Try
@@ -730,7 +731,7 @@ Namespace Forms
                     End If
                     m_Bmp = Nothing
 
-                    If m_Graphics IsNot Nothing Then
+                    If m_Graphics IsNot Nothing AndAlso m_Graphics IsNot m_ParentGraphics Then
                         m_Graphics.Dispose()
                     End If
                     m_Graphics = Nothing
@@ -841,7 +842,7 @@ Namespace Forms
         ''' </summary>
         Public Sub Dispose() Implements System.IDisposable.Dispose
 
-            If m_Graphics IsNot Nothing Then
+            If m_Graphics IsNot Nothing AndAlso m_Graphics IsNot m_ParentGraphics Then
                 m_Graphics.Dispose()
             End If
             m_Graphics = Nothing
