@@ -667,6 +667,7 @@ Public Class ExtendedFormHost
                 AddHandler BusinessItem.LeaveEditmode, AddressOf MetaLeaveEditmode
             Else
                 SetCaption()
+                RemoveHandler BusinessItem.LeaveEditmode, AddressOf MetaLeaveEditmode
                 m_HostsToEdit.Remove(Me)
                 If m_HostsToEdit.Count = 0 AndAlso m_EditItem IsNot Nothing Then
                     m_EditItem.Close()
