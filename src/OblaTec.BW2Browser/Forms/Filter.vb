@@ -44,6 +44,8 @@ Friend Class Filter
             Me.Properties.Add("Runtime_ExpandType", BusinessProperty.BusinessPropertyDataTypeEnum.tNone, True, Infos.PropertyInfo.ContentType.ctNormal, 0)
             Dim listItems As New OblaTec.BW2Browser.Tools.ListItems(True)
             listItems.Add(Filters.ExpandType.BusinessObject, "ExpandType_1")
+            listItems.Add(Filters.ExpandType.SQL, "ExpandType_2")
+            listItems.Add(Filters.ExpandType.Date, "ExpandType_3")
             Me.Properties("Runtime_ExpandType").ListItems = listItems
 
             ' set expand type
