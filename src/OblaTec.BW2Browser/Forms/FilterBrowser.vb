@@ -243,8 +243,8 @@ Friend MustInherit Class FilterBrowser
                     If TypeOf e Is OblaTec.BW2Browser.Controls.TreeGrid.QueryMenuItemEnabled Then
                         Dim FiltersTreeGrid As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(sender, OblaTec.BW2Browser.Controls.TreeGrid)
                         With DirectCast(e, OblaTec.BW2Browser.Controls.TreeGrid.QueryMenuItemEnabled)
-                            ' Rows at index 0 or below leave the menu state at its default.
-                            If FiltersTreeGrid.InnerTable.CurrentRowIndex <= 0 Then Exit Sub
+                            ' Rows below index 0 leave the menu state at its default.
+                            If FiltersTreeGrid.InnerTable.CurrentRowIndex < 0 Then Exit Sub
 
                             Dim IsSolutionDeveloper As Boolean = Me.Portal.User.IsSolutionDeveloper
                             Dim CurrentUserIsInRole As Boolean = Me.Portal.User.IsInRole("819a0c28-d301-4ba4-a4cd-eb82ff23618a")
