@@ -684,7 +684,7 @@ Public Class Filters
             ' Only the text after " AS " is kept, so the alias is what gets compared.
             Dim AsStartIndex As Integer = InStr(Part, " AS ", CompareMethod.Text)
             If AsStartIndex > 0 Then
-                Part = Part.Substring(AsStartIndex + 2)
+                Part = Part.Substring(AsStartIndex + 3)
             End If
             ' "*" adds every column of every table found in the statement.
             If Part = "*" Then
@@ -1319,7 +1319,7 @@ Public Class Filters
             Dim ID As Long = IDKeys.Current
             Dim DataFound As Boolean = True
             Dim ParentRIndex As Integer = Table.GetRowIndex(ID, "Parent_ID")
-            While ParentRIndex >= 0 AndAlso ParentRIndex < m_Table.RowCount
+            While ParentRIndex >= 0 AndAlso ParentRIndex < Table.RowCount
                 If Table.GetValue(ParentRIndex, "IsRowSelectable") = True Then
                     DataFound = False
                     Exit While
@@ -1522,7 +1522,10 @@ Public Class Filters
     Private Function GetKeyGUID(ByVal Key As String) As String
         If IsPropertyValue(Key) Then
             Dim Part As String = Key.Substring(Key.IndexOf(")_") + 2)
-            Return Part.Substring(Part.IndexOf("_") + 1)
+            Part = Part.Substring(Part.IndexOf("_") + 1)
+            Dim EndIndex As Integer = Part.IndexOf("_(")
+            If EndIndex >= 0 Then Part = Part.Substring(0, EndIndex)
+            Return Part
         Else
             Return GetKeyFilterGUID(Key)
         End If
@@ -1617,7 +1620,7 @@ Public Class Filters
                 If m_Table Is Nothing OrElse m_Table.RowCount <= 0 Then
                     If Not m_Portal.Cache.CacheExists(m_Portal.GetItemIDbyGUID(GetKeyFilterGUID(lParts))) Then Return False
                 Else
-                    Dim RIndex As Integer = m_Table.GetRowIndex(Key, "Key")
+                    Dim RIndex As Integer = m_Table.GetRowIndex(lParts, "Key")
                     If RIndex < 0 OrElse RIndex >= m_Table.RowCount Then Return False
                 End If
             End If
