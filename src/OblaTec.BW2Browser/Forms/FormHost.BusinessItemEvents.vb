@@ -499,15 +499,19 @@ Namespace Forms
                 SaveUserSettings()
 
                 If Not m_BusinessItem.CheckSave() Then
-                    NewItem.m_Host = Nothing
-                    NewItem.Close()
+                    If NewItem IsNot Nothing Then
+                        NewItem.m_Host = Nothing
+                        NewItem.Close()
+                    End If
                     Return False
                 End If
                 m_History.Analyze(m_BusinessItem)
 
                 If Not m_BusinessItem.Close() Then
-                    NewItem.m_Host = Nothing
-                    NewItem.Close()
+                    If NewItem IsNot Nothing Then
+                        NewItem.m_Host = Nothing
+                        NewItem.Close()
+                    End If
                     Return False
                 End If
             End If
