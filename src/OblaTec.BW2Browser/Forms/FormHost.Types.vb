@@ -405,7 +405,7 @@ Namespace Forms
         End Function
 
         Public Overrides Function Equals(ByVal obj As Object) As Boolean
-            Return (Me.CompareTo(obj) = 0)
+            Return TypeOf obj Is HotKey AndAlso (Me.CompareTo(obj) = 0)
         End Function
     End Class
 #End Region
