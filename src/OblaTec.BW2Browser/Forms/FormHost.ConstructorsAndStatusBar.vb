@@ -579,7 +579,7 @@ Partial Public Class FormHost
     Public Overrides Sub OnDesignStyleChanged()
         SetColors()
         MyBase.OnDesignStyleChanged()
-        If Me.Container Is Nothing Then
+        If Me.Container IsNot Nothing Then
             Me.Container.OnDesignStyleChanged()
         ElseIf Me.m_Containers IsNot Nothing Then
             For Each box As ControlContainer In Me.m_Containers
