@@ -469,8 +469,8 @@ Partial Public Class FormHost
                     m_MetaEditItem.Host.SetEditmode(True)
                     ' When the editor leaves edit mode, this host leaves it too.
                     AddHandler m_MetaEditItem.LeaveEditmode, AddressOf MetaLeaveEditmode
-                    ' This host stays out of edit mode; the editor item is the one in it.
-                    m_Editmode = False
+                    ' The flag stays set so that leaving edit mode closes the editor item.
+                    m_Editmode = True
                 Catch ex As Exception
                     ' On failure the editor is closed and dropped, the flag is reset and the
                     ' exception is rethrown. Finally closes both streams in every case.
