@@ -672,14 +672,21 @@ Partial Public Class FormHost
             ' selection falls back to that single control.
             If p.Contains(c) Then
                 p.Remove(c)
-                If p.ControlCount = 1 Then
-                    SelectedControl = p(0)
-                End If
             Else
                 p.Add(c)
             End If
-            m_EditItem.SetType(p)
-            RefreshEditProperties()
+            If p.ControlCount = 1 Then
+                Dim wasPasting As Boolean = m_Pasting
+                m_Pasting = True
+                Try
+                    SelectedControl = p(0)
+                Finally
+                    m_Pasting = wasPasting
+                End Try
+            Else
+                m_EditItem.SetType(p)
+                RefreshEditProperties()
+            End If
         End If
 
         ' The control is repainted so it shows its new selected or unselected state.
@@ -692,7 +699,9 @@ Partial Public Class FormHost
             End Try
         End If
 
-        FocusControl = m_MultiSelectContainer.Host
+        If Not m_MultiSelectContainer Is Nothing Then
+            FocusControl = m_MultiSelectContainer.Host
+        End If
     End Sub
     Public Shared ReadOnly Property ControlPressed() As Boolean
         Get
