@@ -545,7 +545,6 @@ Namespace Forms
                     If ValidSubEntries > 1 Then
                         For i = 0 To c.Pages.Count - 1
                             If c.Pages(i).Protector.IsProtected Then
-                                ValidEntries = ValidEntries + 1
                                 Continue For
                             End If
                             Dim sc As TreeNode
@@ -762,7 +761,7 @@ Namespace Forms
         Friend Sub ShowMyMenu()
             If m_MyMenu Is Nothing Then Exit Sub
             If Not m_MyMenu.HasChildren Then Exit Sub
-            If m_BusinessItem Is Nothing OrElse m_BusinessItem.Parent Is Nothing OrElse CType(m_BusinessItem.Parent, LoginItem) Is Nothing OrElse Not m_BusinessItem.Parent.BusinessObject.GUID = "ab59c7dc-26d1-44d8-98ec-1ab615ac4aa9" Then
+            If m_BusinessItem Is Nothing OrElse m_BusinessItem.Parent Is Nothing OrElse TryCast(m_BusinessItem.Parent, LoginItem) Is Nothing OrElse Not m_BusinessItem.Parent.BusinessObject.GUID = "ab59c7dc-26d1-44d8-98ec-1ab615ac4aa9" Then
                 If m_BusinessItem Is Nothing OrElse Me.m_BusinessItem.Parent Is Nothing OrElse TypeOf m_BusinessItem.Parent Is LoginItem OrElse m_BusinessItem.Parent.IsClosed OrElse Not m_BusinessItem.Parent.BusinessObject.GUID = "ab59c7dc-26d1-44d8-98ec-1ab615ac4aa9" Then
                     If m_MyMenu.Item("DeveloperMenu") IsNot Nothing Then
 
