@@ -305,7 +305,7 @@ Partial Public Class FormHost
                 If m_LeftOffset < 30 Then m_LeftOffset = 0
                 UpdateNavigatorDisplay()
             Else
-                If (e.X >= m_LeftOffset - 8) AndAlso (e.X < m_LeftOffset) Then
+                If (e.X - m_BorderSize >= m_LeftOffset - 8) AndAlso (e.X - m_BorderSize < m_LeftOffset) Then
                     m_Outer.Cursor = Cursors.VSplit
                 Else
                     m_Outer.Cursor = Cursors.Default
@@ -726,6 +726,8 @@ Partial Public Class FormHost
                 ' top-level WHERE already exists.
                 Dim customFilter = UserSettings.GetString(DirectCast(control, TreeGrid).GUID & "SelectedFilterSQL")
                 If customFilter <> "" Then
+                    Dim intOrder = TableUtilities.IndexOfWordNotInBrackets(strSQL, "order by")
+                    If intOrder >= 0 Then strSQL = strSQL.Substring(0, intOrder)
                     If TableUtilities.IndexOfWordNotInBrackets(strSQL, "where") < 0 Then
                         strSQL &= " WHERE "
                     Else
