@@ -275,8 +275,11 @@ Namespace Forms
                         Else
                             ' The old entry's index is moved to the new key, so the page keeps its
                             ' position in m_PageKeys.
-                            Dim i As Integer = CInt(.m_PageKeys.Item(m_Key.ToLower(System.Globalization.CultureInfo.InvariantCulture)))
-                            .m_PageKeys.Remove(m_Key.ToLower(System.Globalization.CultureInfo.InvariantCulture))
+                            Dim i As Integer = Me.PageIndex
+                            If m_Key <> "" Then
+                                i = CInt(.m_PageKeys.Item(m_Key.ToLower(System.Globalization.CultureInfo.InvariantCulture)))
+                                .m_PageKeys.Remove(m_Key.ToLower(System.Globalization.CultureInfo.InvariantCulture))
+                            End If
                             m_Key = Value
                             .m_PageKeys.Add(m_Key.ToLower(System.Globalization.CultureInfo.InvariantCulture), i)
                         End If
@@ -560,7 +563,7 @@ Namespace Forms
             If Not Me.Container Is Nothing Then
                 ' Child containers for this page are chained through NextContainer, starting at
                 ' the slot for this page index.
-                Dim Child As Container = Me.Container.m_FirstChildren(Me.PageIndex)
+                Dim Child As Container = Me.ChildContainer
                 While Not Child Is Nothing
                     Child.ExportLayout(tw, Context)
                     Child = Child.NextContainer
