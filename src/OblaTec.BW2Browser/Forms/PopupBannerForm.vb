@@ -1098,6 +1098,8 @@ Partial Public Class PopupBannerForm
         ' Repaints the invalidated close button now instead of waiting for the next paint.
         Update()
 
+        MyBase.OnMouseMove(e)
+
     End Sub
 
 End Class
