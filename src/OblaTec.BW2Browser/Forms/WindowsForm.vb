@@ -443,6 +443,7 @@ Public Class WindowsForm
 
                     r.Exclude(New Rectangle(rect.Left + Me.Skin.FormSkin.Border.Left, rect.Top + Me.Skin.FormSkin.Border.Top + Me.Skin.FormSkin(m_IsMainForm, Me.WindowState), rect.Width - Me.Skin.FormSkin.Border.Horizontal, rect.Height - Me.Skin.FormSkin.Border.Vertical - Me.Skin.FormSkin(m_IsMainForm, Me.WindowState)))
                     memoryGraphics.Clip = (r)
+                    r.Dispose()
                     If Me.WindowState = FormWindowState.Maximized Then
                         If m_IsMainForm Then
                             Me.Skin.FormSkin.DrawMainFormTitleBar(memoryGraphics, New Rectangle(0, 0, bounds.Width, Me.Skin.FormSkin(m_IsMainForm, Me.WindowState)), Me.Text, PictureKey, m_ActiveForm, Me.m_CountVisibleTitleBarButtons, Me.WindowState)
@@ -472,8 +473,8 @@ Public Class WindowsForm
             NativeMethods.BitBlt(windowDc, 0, 0, bounds.Width, bounds.Height, memoryDc, 0, 0, NativeMethods.TernaryRasterOperations.SRCCOPY)
         Catch ex As Exception
         Finally
-            NativeMethods.DeleteObject(bitmap)
             NativeMethods.DeleteDC(memoryDc)
+            NativeMethods.DeleteObject(bitmap)
         End Try
 
         NativeMethods.ReleaseDC(Me.Handle, windowDc)
@@ -933,9 +934,8 @@ Public Class WindowsForm
     End Sub
 
     Private Sub WmNCHitTest(ByRef msg As System.Windows.Forms.Message)
-        ' The Point(Integer) constructor splits lParam into signed low-word x and high-word y
-        ' screen coordinates.
-        Dim screenPoint As New Point(msg.LParam.ToInt32())
+        ' lParam carries signed low-word x and high-word y screen coordinates.
+        Dim screenPoint As New Point(NativeMethods.GetShort(NativeMethods.GetLoWord(msg.LParam)), NativeMethods.GetShort(NativeMethods.GetHiWord(msg.LParam)))
         Dim windowPoint As Point = PointToWindow(screenPoint)
 
         msg.Result = New System.IntPtr(NonClientAreaHitTest(windowPoint))
@@ -1106,6 +1106,10 @@ Public Class WindowsForm
                 m_MaximizeButton.Key = TitleBarButtonKey.Maximize
             End If
             MyBase.WndProc(msg)
+            If (Me.WindowState = FormWindowState.Maximized) <> (m_MaximizeButton.Key = TitleBarButtonKey.Cascade) Then
+                m_MaximizeButton.Key = If(Me.WindowState = FormWindowState.Maximized, TitleBarButtonKey.Cascade, TitleBarButtonKey.Maximize)
+                NonClientAreaPaint(Me.Handle, New IntPtr(1))
+            End If
         End If
 
     End Sub
