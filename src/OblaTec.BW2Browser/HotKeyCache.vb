@@ -136,8 +136,8 @@ Public Class HotKeyCache
 			End Try
 			'God forbids the fact that the error is not a 404 Not found but a permission error. In this case we don't wont to ask for the BOID again. BOID is set to -1 to avoid any further check.
 			If m_BOID = 0 Then
-				' A value of -1 stops further lookups, and no business object matches it, so
-				' nothing gets indexed.
+				' A value of -1 stops further lookups until the next OnInit, and no business
+				' object matches it, so nothing gets indexed.
 				m_BOID = -1
 			End If
 		End If
@@ -180,6 +180,7 @@ Public Class HotKeyCache
 	Protected Overrides Sub OnInit()
 		Dim boi As Infos.BusinessObjectInfo
 
+		m_BOID = 0
 		m_ID_Keys.Clear()
 		m_HotKeys.Clear()
 		Try
