@@ -326,7 +326,7 @@ Public Class ImageCache
             Dim bmp As New Bitmap(size.Width, size.Height)
             Using g As Graphics = Graphics.FromImage(bmp)
               g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
-              g.DrawImage(Me.m_Images(0), 0, 0, size.Width, size.Height)
+              g.DrawImage(result, 0, 0, size.Width, size.Height)
             End Using
 
             ReDim Preserve Me.m_Images(Me.m_Images.Length)
