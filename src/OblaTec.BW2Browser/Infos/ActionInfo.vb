@@ -787,7 +787,7 @@ Namespace Infos
           Case ActionType.CreateItem
             tw.WriteAttributeString("GUID", Me.GetParameter("guid"))
           Case ActionType.Method
-            tw.WriteAttributeString("Method", Me.GetParameter("method"))
+            tw.WriteAttributeString("Method", Me.GetParameter("name"))
           Case Else
             ' Other types export the whole parameter string with ';' turned into '|'.
             tw.WriteAttributeString("Parameters", Replace(Me.m_Parameters, ";", "|"))
