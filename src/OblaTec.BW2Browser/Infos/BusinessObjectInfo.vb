@@ -295,7 +295,7 @@ Public Class BusinessObjectInfo
     Public ReadOnly Property CacheDefaultFormatDropDown() As String
         <DebuggerStepThrough()> Get
             If m_CacheDefaultFormatDropDown = "" Then
-                If m_CacheDefaultFormatLong = "" Then
+                If m_CacheDefaultFormatLong <> "" Then
                     Return m_CacheDefaultFormatLong
                 Else
                     Return m_CacheDefaultFormatMedium
@@ -1312,6 +1312,7 @@ Public Class BusinessObjectInfo
         m_CachedPropertiesString = ""
         For i = 0 To c - 1
             m_CachedProperties(i).Name = br.ReadString
+            m_CachedProperties(i).IsStreamProperty = m_CachedProperties(i).Name.StartsWith("stream_", StringComparison.InvariantCultureIgnoreCase)
             m_CachedProperties(i).Type = CType(br.ReadByte, CachedPropertyType)
             m_CachedProperties(i).DataType = CType(br.ReadByte, BusinessProperty.BusinessPropertyDataTypeEnum)
             If i = 0 Then
