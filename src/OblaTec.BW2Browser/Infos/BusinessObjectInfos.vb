@@ -390,7 +390,11 @@ Namespace Infos
                 End If
                 ' Each cache record keeps its group, member and solution GUID so removal can find
                 ' its group after the record itself is gone.
+                Dim oldEntry As Object = m_idmap(ItemID)
                 m_idmap(ItemID) = gid & ":" & memberid & ":" & boguid
+                If oldEntry IsNot Nothing Then
+                    RecomputeAfterDelete(CLng(Split(CStr(oldEntry), ":")(0)))
+                End If
             End If
         End Sub
 
@@ -433,6 +437,7 @@ Namespace Infos
 
         Protected Overrides Sub OnInit()
             m_idmap.Clear()
+            m_BOGMembers.Clear()
             Try
 
 
