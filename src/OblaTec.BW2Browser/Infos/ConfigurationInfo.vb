@@ -99,6 +99,7 @@ Namespace Infos
             Dim columnname As String
             Dim datatype As String
             Dim DBScript As Database.DBScript = m_Portal.CreateDBScript
+            Try
             DBScript.AutomaticCacheUpdate = False
 
             DBScript.Timeout += 60000
@@ -179,7 +180,9 @@ Namespace Infos
                     End If
                 Next
             End With
-            DBScript.Dispose()
+            Finally
+                DBScript.Dispose()
+            End Try
         End Sub
 
         Default Public ReadOnly Property DBColumnExists(ByVal table As String, ByVal column As String) As Boolean
@@ -317,10 +320,10 @@ Namespace Infos
             Dim Count As Integer
             Dim BO(10) As Long
             ' Wrapping both the table and the list in ";" keeps "Cust" from matching "CustAddr".
-            Dim SearchString As String = ";" & TableName & ";"
+            Dim SearchString As String = (";" & TableName & ";").ToLower(System.Globalization.CultureInfo.InvariantCulture)
             Dim i As Integer
             For i = 0 To Me.BusinessObjectInfos.Count - 1
-                If InStr(";" & Me.BusinessObjectInfos.GetItem(i).Tables & ";", SearchString) > 0 Then
+                If InStr((";" & Me.BusinessObjectInfos.GetItem(i).Tables & ";").ToLower(System.Globalization.CultureInfo.InvariantCulture), SearchString) > 0 Then
                     ' The buffer grows by 10 slots whenever it is full.
                     If BO.GetUpperBound(0) < Count Then
                         ReDim Preserve BO(BO.GetUpperBound(0) + 10)
