@@ -95,7 +95,9 @@ Public Class PatternInfos
 	' Remove this pattern from the "item-patterns"
 	Private Sub RemoveFromItemPatterns(ByVal PI As PatternInfo)
 		If PI.m_BusinessItemID = 0 Then Exit Sub
-		DirectCast(m_ItemPatterns(PI.m_BusinessItemID), Hashtable).Remove(PI.GUID)
+		Dim T As Hashtable = DirectCast(m_ItemPatterns(PI.m_BusinessItemID), Hashtable)
+		T.Remove(PI.GUID)
+		If T.Count = 0 Then m_ItemPatterns.Remove(PI.m_BusinessItemID)
 	End Sub
 
 	''' <summary>
