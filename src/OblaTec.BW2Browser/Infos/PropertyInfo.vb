@@ -233,7 +233,7 @@ Namespace Infos
                 Case PropertyInfo.ContentType.ctWebsite
                     Result = "website"
                 Case PropertyInfo.ContentType.ctCellPhone
-                    Result = "phone"
+                    Result = "cellphone"
                 Case PropertyInfo.ContentType.ctPagerNumber
                     Result = "cellphone"
             End Select
