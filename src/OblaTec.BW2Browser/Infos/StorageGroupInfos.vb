@@ -95,6 +95,7 @@ Namespace Infos
             ' FileMode.Create replaces any existing file.
             Dim FS As New FileStream(Path, FileMode.Create)
             Dim BW As New BinaryWriter(FS)
+            Try
 
             ' Header: an 8-byte format number, then an Int32 count, then the entries. Load skips
             ' the number without checking it.
@@ -104,8 +105,10 @@ Namespace Infos
                 CType(DE.Value, StorageGroupInfo).WriteToStream(BW)
             Next
 
-            BW.Close()
-            FS.Close()
+            Finally
+                BW.Close()
+                FS.Close()
+            End Try
         End Sub
 
         Friend Sub Load()
@@ -119,6 +122,7 @@ Namespace Infos
                 Dim BR As New BinaryReader(FS)
                 Dim I As Integer
                 Dim r As StorageGroupInfo
+                Try
 
                 BR.ReadInt64()
                 Count = BR.ReadInt32
@@ -127,8 +131,10 @@ Namespace Infos
                     r.ReadFromStream(BR)
                     Me.Insert(r)
                 Next
-                BR.Close()
-                FS.Close()
+                Finally
+                    BR.Close()
+                    FS.Close()
+                End Try
             End If
         End Sub
 
