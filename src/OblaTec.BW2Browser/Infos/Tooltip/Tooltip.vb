@@ -660,6 +660,7 @@ Namespace Infos.Tooltip
         ' A fixed caption width also turns off column autosizing for the whole panel.
         If props.CaptionWidth > 0 Then
           propertiesParams.AutoSizeColumns = False
+          propertiesParams.Styles(0) = CType(m_Columns(0).Clone(), TooltipComponent.Panels.Table.ColumnStyle)
           propertiesParams.Styles(0).AutoSize = False
           propertiesParams.Styles(0).Width = props.CaptionWidth
         End If
@@ -814,6 +815,7 @@ Namespace Infos.Tooltip
     ''' timer gives an AutoHide check within 500 ms even if the pointer never moves.
     ''' </summary>
     Protected Overrides Sub OnShow()
+      If m_CurrentRegion IsNot Nothing Then m_CurrentRegion.Dispose()
       m_CurrentRegion = GetTooltipPath()
       m_mouseInTooltip = False
 
@@ -823,8 +825,9 @@ Namespace Infos.Tooltip
       ' A solution developer holding left Alt sees the outline drawn in red. m_DrawTooltipPath
       ' makes Hide refresh the control to erase it.
       If Portal.User.IsSolutionDeveloper AndAlso (GetAsyncKeyState(System.Windows.Forms.Keys.LMenu) And &H8000S) <> 0 Then
-        Dim g = CurrentControl.CreateGraphics()
-        g.DrawPath(System.Drawing.Pens.Red, m_CurrentRegion)
+        Using g = CurrentControl.CreateGraphics()
+          g.DrawPath(System.Drawing.Pens.Red, m_CurrentRegion)
+        End Using
         m_DrawTooltipPath = True
       Else
         m_DrawTooltipPath = False
@@ -866,6 +869,7 @@ Namespace Infos.Tooltip
     Public Shadows Sub Hide()
       CancelTimers()
 
+      If m_CurrentRegion IsNot Nothing Then m_CurrentRegion.Dispose()
       m_CurrentRegion = Nothing
 
       If m_DrawTooltipPath AndAlso IsCurrentControlValid Then
@@ -925,6 +929,7 @@ Namespace Infos.Tooltip
         End If
 
         Try
+          m_Params = Nothing
           m_ItemID = ItemID
           m_DefaultText = DefaultText
           m_Bounds = Bounds
@@ -942,8 +947,10 @@ Namespace Infos.Tooltip
             If Not CachedDefinitionValid(boid) Then
               Dim boi = Portal.GetItemBusinessObjectInfo(ItemID)
               Dim def As Definition = LoadXMLDefinition(m_ItemID, boi.ToolTipXML)
-              def.Version = boi.Version
-              m_CachedDefinitions(boi.ID) = def
+              If def IsNot Nothing Then
+                def.Version = boi.Version
+                m_CachedDefinitions(boi.ID) = def
+              End If
             End If
           End If
 
@@ -1044,10 +1051,10 @@ Namespace Infos.Tooltip
     End Sub
 
     Private Sub RemoveMouseHandlers()
+      If IsCurrentControlValid Then RemoveHandler CurrentControl.MouseLeave, AddressOf ControlMouseLeave
       If Not m_MouseMoveHandled Then Return
       If IsCurrentControlValid Then
         RemoveHandler CurrentControl.MouseMove, AddressOf OnControlMouseMove
-        RemoveHandler CurrentControl.MouseLeave, AddressOf ControlMouseLeave
         m_MouseMoveHandled = False
       End If
     End Sub
