@@ -138,7 +138,7 @@ Namespace Infos
                 Case 5
                     Return "es"
                 Case 6
-                    Return "po"
+                    Return "pt"
                 Case Else
                     Return "en"
             End Select
@@ -743,10 +743,10 @@ Namespace Infos
 
                         dbs.Execute()
                     End Using
-                    RaiseItemsReadsChanged(ItemIDs)
                     For i = 0 To ItemIDs.GetUpperBound(0)
                         m_ItemReads(ItemIDs(i)) = True
                     Next
+                    RaiseItemsReadsChanged(ItemIDs)
                 Else
                     Using dbs As DBScript = m_Portal.CreateDBScript
                         dbs.AutomaticCacheUpdate = False
@@ -826,8 +826,8 @@ Namespace Infos
                                     Dim pIDColumn As String = m_Portal.ConfigurationInfo.GetTableInfo(searchPi.m_Table).IDColumn
                                     Dim pBOIDColumn As String = m_Portal.ConfigurationInfo.GetTableInfo(searchPi.m_Table).BOIDColumn
                                     ' The FROM part is built once per table and covers all IDs in
-                                    ' one IN list. It prefixes the table's BOID column so each
-                                    ' parent's BOID comes back with it.
+                                    ' one IN list. It also selects the table's BOID column, which
+                                    ' holds the child's BOID, not the parent's.
                                     partnerTables(searchPi.m_Table) = " " & pBOIDColumn & " FROM " & searchPi.m_Table & " WHERE " & pIDColumn & " IN (" & allID & ")"
                                 End If
                                 partnerProperties(searchPi.m_Table) = prop
@@ -848,7 +848,7 @@ Namespace Infos
                                     For j = 0 To t.RowCount - 1
                                         Dim parentId As Long = t.GetValue(j, 0)
                                         If parentId <> 0 AndAlso Array.IndexOf(ItemIDs, parentId) = -1 Then
-                                            allParents(parentId) = CLng(t.GetValue(j, 1))
+                                            allParents(parentId) = m_Portal.GetItemBOID(parentId)
                                         End If
                                     Next
                                 End If
@@ -1177,6 +1177,7 @@ Namespace Infos
                 Else
                     Dim li As BusinessItem = Portal.CurrentInstance.OpenItem(itemID, BusinessItem.OpenStyle.OpenForWrite, Nothing)
                     If li Is Nothing Then Return False
+                    Try
                     If CBool(li.Properties(ItemColumnPrefix & "_ItemSecurityActive").Value) Then
                         Dim sel As String = "SELECT TOP 1 " & ItemColumnPrefix & "_ID FROM " & ItemTableName & " WHERE " & ItemColumnPrefix & "_ID = " & CStr(itemID) & " AND " &
                                             "([{IsAdmin()}]=1 OR ([{SQLTemplate.ItemsSecuritySettings.SecurityDelete(COLUMNPREFIX=" & ItemColumnPrefix & ")}]))"
@@ -1185,6 +1186,9 @@ Namespace Infos
                         End If
 
                     End If
+                    Finally
+                        li.Close()
+                    End Try
                 End If
             End If
             Return allow
