@@ -131,14 +131,17 @@ Public Class ItemRuleCache
                 ' try to find the link separator
                 Dim pos As Integer = rulekey.IndexOfAny(" =<>".ToCharArray)
 
-                ' An expression with a separator is a column rule. One without is read as a record
-                ' rule, and CLng throws on a non-numeric ItemRule_Item_ID, ending the load.
-                If pos >= 0 Then
+                Dim ruleItemText As String = Me.m_Portal.Cache.GetItemText(ItemID, "[{ItemRule_Item_ID}]")
+                Dim ruleItemID As Long
+                ' An expression with a separator is a column rule unless it has a nonzero record
+                ' ID. Any other rule is read as a record rule, and CLng throws on a non-numeric
+                ' ItemRule_Item_ID, ending the load.
+                If pos >= 0 AndAlso Not (Long.TryParse(ruleItemText, ruleItemID) AndAlso ruleItemID <> 0) Then
                     rulekey = rulekey.Substring(0, pos)
                     Me.m_ItemRuleCacheKeys.Add(rulekey, ItemID)
                     Me.m_ItemRuleReverseCache(ItemID) = rulekey
                 Else
-                    Dim ruleItemID As Long = CLng(Me.m_Portal.Cache.GetItemText(ItemID, "[{ItemRule_Item_ID}]"))
+                    ruleItemID = CLng(ruleItemText)
                     ' Only one rule per record is kept; a later rule for the same record replaces
                     ' the earlier one.
                     Me.m_ItemRuleCacheIDs(ruleItemID) = ItemID
