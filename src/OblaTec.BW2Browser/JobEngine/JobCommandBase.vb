@@ -1069,6 +1069,7 @@ Public Class JobCommandBase
                             m_configParams.Add(node.Attributes("name").Value, HttpUtility.HtmlDecode(node.InnerText))
                         Next
                     Catch ex As Exception
+                        m_configParams = Nothing
                         Throw New BW2Global.BW2Exception("ConfigXML parse error", ex)
                     End Try
                 Else
