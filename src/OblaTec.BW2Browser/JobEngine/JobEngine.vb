@@ -61,7 +61,9 @@ Public Class JobEngine
                     "    WHERE Dimension_BOID=" & info.Script.Portal.GetItemIDbyGUID("a9f994b7-cbba-414e-9b3b-67d0d153b07c") & " " & vbCrLf & _
                     "    AND Dimension_Code=" & CDBStr(info.Code) & ") " & vbCrLf & _
                     "ORDER BY ProcessorJobCommand_Order, ProcessorJobCommand_ID")
-            sm_htJobInfos(info.Code) = job
+            SyncLock sm_htJobInfos.SyncRoot
+                sm_htJobInfos(info.Code) = job
+            End SyncLock
         End If
 
 
