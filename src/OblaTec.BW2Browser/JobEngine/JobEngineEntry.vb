@@ -73,8 +73,8 @@ Namespace JobEngine
             scpt.AddSelect("cmds", "SELECT JobEngineEntry_ID, JobEngineEntry_BOID FROM terpJobEngineEntries WHERE JobEngineEntry_Status_Dimension_ID=" & JobStatus.ID.Failed & " AND JobEngineEntry_Job_JobEngineEntry_ID=" & ID)
             ' Only Failed sub-tasks are reset; completed ones keep their results.
             scpt.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_Status_Dimension_ID=" & JobStatus.ID.Pending & ", JobEngineEntry_DateEnd=NULL, JobEngineEntry_ErrorText='', JobEngineEntry_ResultXML='' WHERE JobEngineEntry_Job_JobEngineEntry_ID=" & ID & " AND JobEngineEntry_Status_Dimension_ID = " & JobStatus.ID.Failed)
-            ' Unlike a full restart, the job goes straight to Running and keeps its DateLiveTick.
-            scpt.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_ScheduledDate=NULL, JobEngineEntry_DateStart=NULL, JobEngineEntry_Status_Dimension_ID=" & JobStatus.ID.Running & ", JobEngineEntry_DateEnd=NULL, JobEngineEntry_ErrorText='', JobEngineEntry_ResultXML='' WHERE JobEngineEntry_ID=" & ID)
+            ' As with a full restart, the job goes to Scheduled with all timing fields cleared.
+            scpt.AddSQL("UPDATE terpJobEngineEntries SET JobEngineEntry_DateLiveTick=NULL, JobEngineEntry_ScheduledDate=NULL, JobEngineEntry_DateStart=NULL, JobEngineEntry_Status_Dimension_ID=" & JobStatus.ID.Scheduled & ", JobEngineEntry_DateEnd=NULL, JobEngineEntry_ErrorText='', JobEngineEntry_ResultXML='' WHERE JobEngineEntry_ID=" & ID)
 
             Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, ID, BusinessObject.ID, Portal.User.ID, Long.MaxValue, "", "")
             Portal.PostServerEvent(scpt, Global.OblaTec.BW2Global.ServerEventEnum.UpdateEvent, "[{ForEach.ResultSet.cmds.JobEngineEntry_ID}]", "[{ForEachOther.JobEngineEntry_BOID}]", Portal.User.ID, Long.MaxValue, "", "")
