@@ -143,13 +143,14 @@ Public Class TrafficUpdater
     End Property
 
     ''' <summary>
-    ''' Returns Nothing when no save is due; otherwise returns {average, deviation, min, max}. Min
+    ''' Returns Nothing when no save is due or no sample has arrived since the last save; otherwise
+    ''' returns {average, deviation, min, max}. Min
     ''' and max are reset, so the next report covers only newer samples. HasDataToSave takes no lock
     ''' of its own and runs under this one.
     ''' </summary>
     Public Function GetDataForSave() As Double()
         SyncLock Me
-            If HasDataToSave = False Then
+            If HasDataToSave = False OrElse m_MaxLatency = 0 Then
                 Return Nothing
             End If
 
