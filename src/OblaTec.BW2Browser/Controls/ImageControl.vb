@@ -349,9 +349,9 @@ Namespace Global.OblaTec.BW2Browser.Controls
                                             New Size(PictureWidth, PictureHeight), m_CurrentPicture)
 
                     If m_DrawBorder Then
-                        rcDisplay = New Rectangle(rcDisplay.Left + ox - 1, rcDisplay.Top + oy - 1, PictureWidth + 1, PictureHeight + 1)
+                        Dim rcBorder As New Rectangle(rcDisplay.Left + ox - 1, rcDisplay.Top + oy - 1, PictureWidth + 1, PictureHeight + 1)
 
-                        Skin.ControlSkin.DrawImageControlItemBorder(Draw, rcDisplay, ControlState.Checked)
+                        Skin.ControlSkin.DrawImageControlItemBorder(Draw, rcBorder, ControlState.Checked)
                     End If
 
                     'Draw caption
@@ -475,6 +475,7 @@ Namespace Global.OblaTec.BW2Browser.Controls
         Public Sub SetActiveDocument(ByVal id As Long, ByVal boid As Long)
             ' The old picture is dropped first, so a failure or a non-image extension shows the
             ' placeholder.
+            If Not m_CurrentPicture Is Nothing Then m_CurrentPicture.Dispose()
             m_CurrentPicture = Nothing
 
             Dim bi As BusinessItem = Application.Portal.OpenItem(id, boid, BusinessItem.OpenStyle.Normal)
@@ -1022,6 +1023,8 @@ Namespace Global.OblaTec.BW2Browser.Controls
         ''' was logged.
         ''' </summary>
         Private Function SelectItem(ByVal Item As TableInfo) As Boolean
+            If Item Is Nothing Then Return False
+
             For idx = 0 To m_Tables.Length - 1
                 If m_Tables(idx).ID = Item.ID Then
                     Try
@@ -1129,8 +1132,12 @@ Namespace Global.OblaTec.BW2Browser.Controls
         Private Sub SwitchToThumbnails()
             m_DisplayMode = DisplayModes.Thumbnails
             UserSettings.SetValue("DisplayMode", CInt(m_DisplayMode))
-            ' Needs m_Tables to be non-empty and m_CurrentIndex to be inside it.
-            m_SelectedThumbnail = m_Tables(m_CurrentIndex)
+            ' With no rows there is nothing to select.
+            If m_Tables Is Nothing OrElse m_Tables.Length = 0 Then
+                m_SelectedThumbnail = Nothing
+            Else
+                m_SelectedThumbnail = m_Tables(m_CurrentIndex)
+            End If
 
             OnResize(Position, Size)
 
@@ -1829,6 +1836,7 @@ Namespace Global.OblaTec.BW2Browser.Controls
                     ReDim Preserve m_Tables(tb.RowCount - 1)
 
                     Dim oldTi As TableInfo
+                    Dim reusedImages As New List(Of Image)
 
                     For i As Integer = 0 To tb.RowCount - 1
                         'Get old ti object
@@ -1840,6 +1848,14 @@ Namespace Global.OblaTec.BW2Browser.Controls
                         ' changed document gets its thumbnail fetched again.
                         If Not oldTi Is Nothing AndAlso Not oldTi.Image Is Nothing AndAlso m_Tables(i).Hash = oldTi.Hash Then
                             m_Tables(i).Image = oldTi.Image
+                            reusedImages.Add(oldTi.Image)
+                        End If
+                    Next
+
+                    ' Old thumbnails that no new row kept are released. The shared placeholder stays.
+                    For Each oldEntry As TableInfo In OldData.Values
+                        If Not oldEntry.Image Is m_NoPreviewBitmap AndAlso Not reusedImages.Contains(oldEntry.Image) Then
+                            oldEntry.Image.Dispose()
                         End If
                     Next
 
@@ -1883,17 +1899,24 @@ Namespace Global.OblaTec.BW2Browser.Controls
                 ' Make sure the ID isn't added again
                 m_ThumbnailsBeingLoaded.Remove(ID)
 
+                ' The rows may have been reloaded since the request, so the index is checked
+                ' against the current rows and looked up again when it no longer matches.
+                Dim idx As Integer
+                If Not IDToIndex.TryGetValue(ID, idx) OrElse idx >= m_Tables.Length OrElse m_Tables(idx).ID <> ID Then
+                    idx = Array.FindIndex(m_Tables, Function(t) t.ID = ID)
+                End If
+
                 ' Load the thumbnail if not yet done
-                If m_Tables(IDToIndex(ID)).Image Is Nothing Then
+                If idx >= 0 AndAlso m_Tables(idx).Image Is Nothing Then
                     Dim data As Byte() = CType(table.GetValue(row, "Document_ThumbnailData"), Byte())
 
                     If Not data Is Nothing Then
-                        m_Tables(IDToIndex(ID)).Image = Image.FromStream(New IO.MemoryStream(data))
+                        m_Tables(idx).Image = Image.FromStream(New IO.MemoryStream(data))
                     Else
                         ' Rows without thumbnail data get the shared placeholder. That makes Image
                         ' non-empty, so the row is not requested again and AllThumbnailsCached can
                         ' become True.
-                        m_Tables(IDToIndex(ID)).Image = NoPreviewBitmap
+                        m_Tables(idx).Image = NoPreviewBitmap
                     End If
                 End If
 
