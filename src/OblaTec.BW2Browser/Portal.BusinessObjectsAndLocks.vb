@@ -97,7 +97,7 @@ Partial Public Class Portal
             If maxCacheVersion <> -1 Then
               sql &= "( CacheUpdate_ID > " & maxCacheVersion & " ) AND "
             Else
-              sql &= "(COALESCE(BusinessObjectSetting_BusinessObject_Active,0)=1 OR (COALESCE(BusinessObjectSetting_BusinessObject_Active,0)=0 AND Stream_Active=1)) AND "
+              sql &= "(COALESCE(BusinessObjectSetting_BusinessObject_Active,0)=2 OR (COALESCE(BusinessObjectSetting_BusinessObject_Active,0)=0 AND Stream_Active=1)) AND "
             End If
             sql &= "( CacheUpdate_Item_BOID IN ( SELECT Item_ID FROM tbw2Items WHERE "
             sql &= " Item_Guid IN ( '6757bd16-bb73-4418-96b9-0371e087edee' "
