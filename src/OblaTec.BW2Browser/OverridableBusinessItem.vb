@@ -65,15 +65,13 @@ Public Class OverridableBusinessItem
 	Protected Overrides Sub OnActionInvoke(ByVal ActionMenuItem As SharedActions.ActionMenuItem)
            ' Permission is checked again on invoke, because the menu check ran only when the menu
            ' was built.
-           If IsAllowed(BusinessObject) Then
                Select Case ActionMenuItem.Key
                    Case "BW2OverrideObject"
-                       OverrideObject()
+                       If IsAllowed(BusinessObject) Then OverrideObject()
 
                    Case Else
                        MyBase.OnActionInvoke(ActionMenuItem)
                End Select
-           End If
 	End Sub
 
 	''' <summary>Indicates if the current user is allowed to access this action.</summary>
