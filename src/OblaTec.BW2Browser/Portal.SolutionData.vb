@@ -28,7 +28,7 @@ Partial Public Class Portal
         br.ReadString()  'Created By
         br.ReadString()  'Created Date
         br.ReadString()  'Business Object GUID
-        Dim sBAGUID As String = br.ReadString()   'Solution GUID
+        Dim sBAGUID As String = If(iVersion > 1, br.ReadString(), "")   'Solution GUID
 
         Dim objFields As New Table
         Dim objValues As New Table
