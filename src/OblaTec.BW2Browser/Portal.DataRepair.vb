@@ -283,6 +283,7 @@ Partial Public Class Portal
                         Next CheckNumber
 
                     End If
+                    j += 1
                 End While
 
                 If UniqueNameTableList.Count > 0 Then
@@ -506,6 +507,7 @@ Partial Public Class Portal
             Else
                 MsgBox("No conflicts found...", MsgBoxStyle.Information)
             End If
+            fConflict.Dispose()
 
         Catch ex As Exception
             Trace.BW2Trace(ex, Me)
