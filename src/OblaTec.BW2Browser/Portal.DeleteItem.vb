@@ -68,7 +68,7 @@ Partial Public Class Portal
 
 
                 If dPrimaryBOInfo.Tables <> "" Then
-                    Dim oDatabaseScript As DBScript = Application.CreateDBScript
+                    Using oDatabaseScript As DBScript = Application.CreateDBScript
                     oDatabaseScript.AddSelect("items", "SELECT COUNT(Item_ID) FROM tbw2Items WHERE Item_BOID=" + CStr(dPrimaryBOInfo.ID))
                     Dim lItems As Long = CLng(oDatabaseScript.Execute().GetValue("items"))
                     If lItems > 0 Then
@@ -111,7 +111,7 @@ Partial Public Class Portal
                         oDatabaseScript.AddSQL("DELETE FROM tbw2Mutations WHERE Mutation_Item_BOID=" + CStr(dPrimaryBOInfo.ID))
                         oDatabaseScript.Execute()
                     End If
-                    oDatabaseScript.Dispose()
+                    End Using
                 End If
 
             ElseIf boi.GUID = "957f6f11-c47e-4237-aab4-8cf31318fd22" Then
@@ -149,6 +149,9 @@ Partial Public Class Portal
                     If Not CustomItems Is Nothing Then
                         oInfo.SetCustomItems(CustomItems)
                     End If
+                    If Not AdditionalScript Is Nothing Then
+                        oInfo.AdditionalDBScript.AddScript(AdditionalScript)
+                    End If
 
                     Dim oDependency As Portal.Dependency
 
@@ -179,7 +182,7 @@ Partial Public Class Portal
 
                         oMessage = Replace(oMessage, "[{Parent}]", oParentCaption)
 
-                        Dim oChildCaption As String = m_TranslationCache.GetFieldCurrentCaptionOrKey(ConfigurationInfo.BusinessObjectInfos(oDependency.Child).m_CaptionKey, ConfigurationInfo.BusinessObjectInfos(oDependency.Parent).m_BusinessSolutionGUID)
+                        Dim oChildCaption As String = m_TranslationCache.GetFieldCurrentCaptionOrKey(ConfigurationInfo.BusinessObjectInfos(oDependency.Child).m_CaptionKey, ConfigurationInfo.BusinessObjectInfos(oDependency.Child).m_BusinessSolutionGUID)
                         If oChildCaption = "" Then
                             oChildCaption = ConfigurationInfo.BusinessObjectInfos(oDependency.Child).Code
                         End If
