@@ -411,7 +411,7 @@ Partial Public Class Portal
             parent = m_TranslationCache.GetFieldCurrentCaptionOrKey(ConfigurationInfo.BusinessObjectInfos(dep.Parent).m_CaptionKey, ConfigurationInfo.BusinessObjectInfos(dep.Parent).m_BusinessSolutionGUID)
             If parent = "" Then parent = ConfigurationInfo.BusinessObjectInfos(dep.Parent).Code
             s = Replace(s, "[{Parent}]", parent)
-            child = m_TranslationCache.GetFieldCurrentCaptionOrKey(ConfigurationInfo.BusinessObjectInfos(dep.Child).m_CaptionKey, ConfigurationInfo.BusinessObjectInfos(dep.Parent).m_BusinessSolutionGUID)
+            child = m_TranslationCache.GetFieldCurrentCaptionOrKey(ConfigurationInfo.BusinessObjectInfos(dep.Child).m_CaptionKey, ConfigurationInfo.BusinessObjectInfos(dep.Child).m_BusinessSolutionGUID)
             If child = "" Then child = ConfigurationInfo.BusinessObjectInfos(dep.Child).Code
             s = Replace(s, "[{Child}]", child)
             Throw New PelriVexException("Dependency check failed.", s)
@@ -436,7 +436,9 @@ Partial Public Class Portal
                         ibo1.Properties(p.Name).Value = p.Value
                     ElseIf p.BrowseGUID <> "" AndAlso p.m_Info.m_CopyType = PropertyInfo.CopyTypeEnum.CopyItem Then
 
-                        itemCoupling.Add(New ResolveStruct(ibo1.BusinessObject, ibo1.GUID, CStr(dep.Child), p.Name, p.Table))
+                        If p.Value IsNot Nothing AndAlso Not IsDBNull(p.Value) Then
+                            itemCoupling.Add(New ResolveStruct(ibo1.BusinessObject, ibo1.GUID, CStr(p.Value), p.Name, p.Table))
+                        End If
 
                     End If
                 End If
