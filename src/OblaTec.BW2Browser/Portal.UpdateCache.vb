@@ -310,7 +310,9 @@ Partial Public Class Portal
                 If ConfigurationInfo.BusinessObjectInfos.HasChanged Then ConfigurationInfo.BusinessObjectInfos.Save()
                 If ConfigurationInfo.BusinessObjectGroupInfos.HasChanged Then ConfigurationInfo.BusinessObjectGroupInfos.Save()
                 If ConfigurationInfo.BusinessSolutionInfos.HasChanged Then ConfigurationInfo.BusinessSolutionInfos.Save()
-            Catch
+            Catch ex As Exception
+                Trace.BW2Trace(ex, Me)
+                Throw
             End Try
         End SyncLock
     End Sub
@@ -368,7 +370,7 @@ Partial Public Class Portal
             If maxCacheVersion <> -1 Then
                 q &= "( CacheUpdate_ID > " & maxCacheVersion & " ) AND "
             Else
-                q &= "(COALESCE(BusinessObjectSetting_BusinessObject_Active,0)=1 OR (COALESCE(BusinessObjectSetting_BusinessObject_Active,0)=0 AND Stream_Active=1)) AND "
+                q &= "(COALESCE(BusinessObjectSetting_BusinessObject_Active,0)=2 OR (COALESCE(BusinessObjectSetting_BusinessObject_Active,0)=0 AND Stream_Active=1)) AND "
             End If
             q &= "( CacheUpdate_Item_BOID IN ( SELECT Item_ID FROM tbw2Items WHERE "
             q &= " Item_Guid IN ( '6757bd16-bb73-4418-96b9-0371e087edee' "
