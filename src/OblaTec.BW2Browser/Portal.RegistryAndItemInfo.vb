@@ -340,7 +340,9 @@ Partial Public Class Portal
         ' passed ID and the ID the GUID maps to are cleared, and these may differ.
         If ID <> 0 Then OldGuid = CStr(Me.m_GUIDCache(ID))
         If GUID <> "" Then
-            Dim itemID As Long = CLng(Me.m_GUID2IDCache(GUID))
+            Dim cachedID As Object = Me.m_GUID2IDCache(GUID)
+            Dim itemID As Long = 0
+            If TypeOf cachedID Is Long Then itemID = CLng(cachedID)
             Me.m_BOIDCache.Remove(itemID)
             Me.m_GUIDCache.Remove(itemID)
             Me.m_GUID2IDCache.Remove(GUID)
