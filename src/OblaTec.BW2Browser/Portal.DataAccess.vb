@@ -363,7 +363,7 @@ Partial Public Class Portal
                         End If
                     Next
                     Return result
-                Catch timeoutEx As BW2IOException When rt < 3
+                Catch timeoutEx As BW2IOException When rt < maxTries
                     Trace.Log("GetTable timeout. Try=" & rt, Me)
                     Threading.Thread.Sleep(CInt(Rnd() * 2000 * rt))
                 End Try
