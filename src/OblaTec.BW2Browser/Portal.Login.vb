@@ -227,6 +227,7 @@ Partial Public Class Portal
             Try
                 lm.Request()
             Catch ex As Exception
+                Me.m_App.StatusProgressVisible = lastVis
                 m_Trace.BW2Trace(ex, Me)
                 m_Trace.Close()
                 Return ex.Message
@@ -567,6 +568,7 @@ Partial Public Class Portal
                 If Me.User.IsPortalAdministrator Then
                     Me.Trace.BW2Trace(ex, Me)
                 Else
+                    Me.Logout()
                     Throw
                 End If
             End Try
