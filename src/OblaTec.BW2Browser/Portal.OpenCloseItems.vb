@@ -18,6 +18,7 @@ Partial Public Class Portal
                 dbs.AutomaticCacheUpdate = False
                 ' A statement holding this marker is sent without snapshot isolation. The marker
                 ' itself is stripped before the statement goes to the server.
+                Dim query = Statement
                 If Statement.IndexOf("/*ISOLATION:STANDARD*/") < 0 Then
 
                     If PortalSettings.GetTablesAsSnapShot Then
@@ -25,9 +26,9 @@ Partial Public Class Portal
                     End If
                 Else
 
-                    Statement = Statement.Replace("/*ISOLATION:STANDARD*/", "")
+                    query = Statement.Replace("/*ISOLATION:STANDARD*/", "")
                 End If
-                dbs.AddSelectFirstOf("query", Statement)
+                dbs.AddSelectFirstOf("query", query)
                 Try
                     Dim value = dbs.Execute().GetValue("query")
                     If LogGetTables Then
@@ -48,7 +49,7 @@ Partial Public Class Portal
                     End If
                     Return value
                 Catch ex As BW2Global.BW2IOException When i < 3
-                    Threading.Thread.Sleep(Rnd(2000 * i))
+                    Threading.Thread.Sleep(CInt(Rnd() * 2000 * i))
                 End Try
             End Using
         Next
@@ -65,9 +66,10 @@ Partial Public Class Portal
                 ' TimeoutPerGetValueStatement.
                 dbs.Timeout = PortalSettings.TimeoutPerGetValue + (i - 1) * PortalSettings.TimeoutPerGetValueTry + Statements.Length * PortalSettings.TimeoutPerGetValueStatement
                 dbs.AutomaticCacheUpdate = False
-                ExtractIsolation(dbs, Statements)
-                For j = 0 To Statements.GetUpperBound(0)
-                    dbs.AddSelectFirstOf("query_" & j, Statements(j))
+                Dim stmts = CType(Statements.Clone(), String())
+                ExtractIsolation(dbs, stmts)
+                For j = 0 To stmts.GetUpperBound(0)
+                    dbs.AddSelectFirstOf("query_" & j, stmts(j))
                 Next
                 Try
                     Dim rs As ResultSet = dbs.Execute()
@@ -104,7 +106,7 @@ Partial Public Class Portal
                     End If
                     Return result
                 Catch ex As BW2Global.BW2IOException When i < 3
-                    Threading.Thread.Sleep(Rnd(2000 * i))
+                    Threading.Thread.Sleep(CInt(Rnd() * 2000 * i))
                 End Try
             End Using
         Next
@@ -118,11 +120,12 @@ Partial Public Class Portal
             Using dbs As New DBScript(Me)
                 dbs.Timeout = timeout
                 dbs.AutomaticCacheUpdate = False
-                ExtractIsolation(dbs, Statements)
-                For j = 0 To Statements.GetUpperBound(0)
+                Dim stmts = CType(Statements.Clone(), String())
+                ExtractIsolation(dbs, stmts)
+                For j = 0 To stmts.GetUpperBound(0)
                     ' Empty statements are not sent, but their result index is still read below
                     ' and logged.
-                    If Statements(j) <> "" Then dbs.AddSelect("query_" & j, Statements(j))
+                    If stmts(j) <> "" Then dbs.AddSelect("query_" & j, stmts(j))
                 Next
                 Try
                     Dim rs As ResultSet = dbs.Execute()
@@ -155,7 +158,7 @@ Partial Public Class Portal
                     Return result
                 Catch ex As BW2Global.BW2IOException When i < maxTries
                     Trace.Log("GetTable timeout. Try=" & i, Me)
-                    Threading.Thread.Sleep(Rnd(2000 * i))
+                    Threading.Thread.Sleep(CInt(Rnd() * 2000 * i))
                 End Try
             End Using
         Next
@@ -173,8 +176,8 @@ Partial Public Class Portal
             If Statements(i).IndexOf("/*ISOLATION:STANDARD*/") < 0 Then
                 nondefaultSnapshotFound = True
             Else
-                ' Elements are rewritten in the caller's array, so the caller's statements lose
-                ' the marker.
+                ' Elements are rewritten in the caller's array, so callers pass a copy and keep
+                ' the marker for a retry.
                 Statements(i) = Statements(i).Replace("/*ISOLATION:STANDARD*/", "")
                 GetTablesAsSnapShot = False
             End If
