@@ -172,7 +172,7 @@ Partial Public Class Portal
             Case 5
                 Return "es"
             Case 6
-                Return "po"
+                Return "pt"
             Case Else
                 Return "en"
         End Select
@@ -198,7 +198,7 @@ Partial Public Class Portal
                 Return 4
             Case "es"
                 Return 5
-            Case "po"
+            Case "pt"
                 Return 6
             Case Else
                 Return 1
@@ -406,10 +406,11 @@ Partial Public Class Portal
 
         Private Sub m_deleteButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles m_deleteButton.Click
             Try
-                ' Any failure, including one from Execute, is ignored. Because the list is trimmed
+                ' Any failure, including one from Execute, is shown to the user. Because the list is trimmed
                 ' only after Execute, the checked items then stay in the list.
                 OnDelete()
-            Catch
+            Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             End Try
         End Sub
 
@@ -513,16 +514,17 @@ Partial Public Class Portal
                 ' DataPath is concatenated directly, so it must end with a path separator.
                 ' FileMode.Create overwrites an earlier summary.
                 Dim s As String = m_portal.Application.DataPath & "Conflicting_summary.txt"
-                Dim fs As New FileStream(s, FileMode.Create, FileAccess.Write)
-                Dim writer As New StreamWriter(fs, System.Text.Encoding.UTF8)
-                writer.WriteLine(Details)
-                writer.Close()
-                fs.Close()
+                Using fs As New FileStream(s, FileMode.Create, FileAccess.Write)
+                    Using writer As New StreamWriter(fs, System.Text.Encoding.UTF8)
+                        writer.WriteLine(Details)
+                    End Using
+                End Using
                 If MsgBox("Details saved to " & s & "." & _
                   vbNewLine & "Open it now?", MsgBoxStyle.YesNo Or MsgBoxStyle.Question) = MsgBoxResult.Yes Then
                     System.Diagnostics.Process.Start("Notepad", ControlChars.Quote & s & ControlChars.Quote)
                 End If
-            Catch
+            Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             End Try
         End Sub
     End Class
