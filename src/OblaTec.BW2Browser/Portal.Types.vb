@@ -63,7 +63,7 @@ Partial Public Class Portal
         End Sub
 
         Public Function IsExpired() As Boolean
-            Return Date.Now.Subtract(m_time).Minutes >= 1
+            Return Date.Now.Subtract(m_time).TotalMinutes >= 1
         End Function
     End Class
 
