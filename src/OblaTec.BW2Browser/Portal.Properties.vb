@@ -85,6 +85,7 @@ Partial Public Class Portal
 
             Catch ex As Exception
                 Me.m_Trace.BW2Trace(ex, Me)
+                Throw
             End Try
 
             Me.m_TranslationCache.SetTempCurrentCaptions()
