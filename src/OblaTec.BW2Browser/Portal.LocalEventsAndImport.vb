@@ -205,7 +205,8 @@ Partial Public Class Portal
                 Dim boinfo As BusinessObjectInfo = ConfigurationInfo.BusinessObjectInfos(itemboid)
                 Me.HandleItemUpdated(CLng(de.Key), boinfo)
               End If
-            Catch
+            Catch exp As Exception
+              Trace.BW2Trace(exp, Me)
             End Try
           Loop
         End If
