@@ -271,24 +271,32 @@ Partial Public Class Portal
 
                         ' The count is written before the items. Each item is then written as
                         ' its open-style Boolean followed by its Export data.
-                        bw.Write(itemsList.Count)
+                        Dim itemsBuffer As New IO.MemoryStream
+                        Dim exportedCount As Integer = 0
                         For i As Integer = 0 To itemsList.Count - 1
                             ItemGuid = CLng(itemsList.Item(i))
-                            bw.Write(CBool(OpenStyle(ItemGuid)))
+                            Dim itemBuffer As New IO.MemoryStream
+                            Dim itemWriter As New IO.BinaryWriter(itemBuffer)
+                            itemWriter.Write(CBool(OpenStyle(ItemGuid)))
                             ' Each item is opened read-only and closed in Finally, even when
                             ' Export throws.
                             Dim itmToExport As BusinessObjects.BusinessItem = m_App.m_StartItem.OpenItem(ItemGuid, BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly, False, Nothing)
                             Try
-                                ' A failed export is traced and the loop moves on. The flag
-                                ' for that item is already written, and it is still included
-                                ' in the count.
-                                itmToExport.Export(bw)
+                                ' A failed export is traced and the loop moves on. That item
+                                ' is left out of the file and of the count.
+                                itmToExport.Export(itemWriter)
+                                itemWriter.Flush()
+                                itemBuffer.WriteTo(itemsBuffer)
+                                exportedCount += 1
                             Catch ex As Exception
                                 Trace.BW2Trace(ex, itmToExport)
                             Finally
                                 itmToExport.Close()
                             End Try
                         Next
+                        bw.Write(exportedCount)
+                        bw.Flush()
+                        itemsBuffer.WriteTo(bw.BaseStream)
                     End If
 
 
