@@ -415,7 +415,7 @@ Partial Public Class Portal
                                                                     If CType(oTable.GetValue(i, l), String) = "" Then
                                                                         Params = Params + "," & "NULL"
                                                                     Else
-                                                                        Params = Params & ",'" & CType(oTable.GetValue(i, l), String) & "'"
+                                                                        Params = Params & ",'" & CType(oTable.GetValue(i, l), String).Replace("'", "''") & "'"
                                                                     End If
 
                                                                 Case DataTypeEnum.tInteger
@@ -532,7 +532,7 @@ Partial Public Class Portal
                                                                                 If CType(oTable.GetValue(i, l), String) = "" Then
                                                                                     SQL = SQL & "," & Co.Name & "=NULL"
                                                                                 Else
-                                                                                    SQL = SQL & "," & Co.Name & "='" & CType(oTable.GetValue(i, l), String) & "'"
+                                                                                    SQL = SQL & "," & Co.Name & "='" & CType(oTable.GetValue(i, l), String).Replace("'", "''") & "'"
                                                                                 End If
                                                                             Case DataTypeEnum.tByteArray
                                                                                 Dim ImageL As Byte() = CType(oTable.GetValue(i, l), Byte())
