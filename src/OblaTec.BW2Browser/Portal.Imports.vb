@@ -55,6 +55,8 @@ Partial Public Class Portal
 					BR = New BinaryReader(DS)
 				End If
 			Catch ex As Exception
+				If Not FS.CanRead Then Throw
+				FS.Seek(0, IO.SeekOrigin.Begin)
 				Dim DS As System.IO.Compression.DeflateStream = New System.IO.Compression.DeflateStream(FS, System.IO.Compression.CompressionMode.Decompress)
 				BR = New BinaryReader(DS)
 			End Try
@@ -598,6 +600,7 @@ Partial Public Class Portal
 
 			If Dataspaces > 0 Then
 				' Import of data following the Dataspace
+				Dim dataspacesRead As Boolean = False
 				Try
 					Using sc As DBScript = Application.CreateDBScript
 						sc.AddBeginTransaction()
@@ -611,6 +614,7 @@ Partial Public Class Portal
 							ImportTable(BR, sc, True, Nothing, False, Infos.BusinessObjectInfo.ExportDataStyle.None, Nothing)
 							I_d = I_d + 1
 						Loop
+						dataspacesRead = True
 
 						needStepImages = If(checkIsStepEnabled?.Invoke(ImportSolutionStep.AfterAfterFlatImportData), True)
 						If needStepImages Then
@@ -619,6 +623,7 @@ Partial Public Class Portal
 					End Using
 				Catch ex As Exception
 					Trace.BW2Trace(ex, Me)
+					If Not dataspacesRead Then Throw
 				End Try
 			End If
 
