@@ -42,6 +42,7 @@ Friend Class Portals
                 Try
                     Dim portalInfo As New PortalInfo
                     portalInfo.m_Guid = portalNode.SelectSingleNode("Guid").InnerText
+                    If Me.m_portalGuidLookup.ContainsKey(portalInfo.m_Guid.ToLower(System.Globalization.CultureInfo.InvariantCulture)) Then Continue For
                     portalInfo.m_Name = portalNode.SelectSingleNode("DisplayName").InnerText
                     portalInfo.m_ConnectString = NormalizeURL(GetXmlValue(portalNode, "ConnectionURL", ""))
                     Dim sBaseColor As String = GetXmlValue(portalNode, "BaseColor", "")
@@ -90,7 +91,7 @@ Friend Class Portals
                     End If
                     Me.m_portals.Add(portalInfo)
                     ' Lower-cased keys make lookups case-insensitive. A second portal with the
-                    ' same GUID makes Add throw, and the per-portal Catch absorbs it.
+                    ' same GUID is skipped above, before its URLs are stored.
                     Me.m_portalGuidLookup.Add(portalInfo.m_Guid.ToLower(System.Globalization.CultureInfo.InvariantCulture), portalInfo)
                 Catch
                 End Try
