@@ -56,8 +56,8 @@ Namespace PublicObjects
                     type = "Key Data"
                 Else
                     order = 1
+                    type = "Related Object"
                     For i As Integer = 0 To deparr.Count - 1
-                        type = "Related Object"
                         Dim xboi As BusinessObjectInfo = DirectCast(deparr(i), BusinessObjectInfo)
                         ' Self references are labelled, not followed, which would otherwise loop.
                         If xboi.ID = boi.ID Then
