@@ -482,8 +482,10 @@ Namespace Service
                         ' The abort reaches the Catch in PlugInStartMethod, which logs a critical
                         ' entry and sets m_Stop. Clearing the slot makes the stop timer skip this
                         ' plug-in.
-                        Me.m_pluginThreads(i).Abort()
-                        Me.m_pluginThreads(i) = Nothing
+                        If Me.m_pluginThreads(i) IsNot Nothing Then
+                            Me.m_pluginThreads(i).Abort()
+                            Me.m_pluginThreads(i) = Nothing
+                        End If
                     End If
                 End If
 
