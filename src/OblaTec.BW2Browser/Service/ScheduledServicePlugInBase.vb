@@ -166,7 +166,7 @@ Public MustInherit Class ScheduledServicePlugInBase
             SyncLock Me
                 ' True means pulsed by the tick or by Stop. A timeout just loops after 5 s to
                 ' refresh the deadlock tick and recheck the stop conditions.
-                If Monitor.Wait(Me, 5000, True) Then ' pulsed
+                If m_elapsed OrElse Monitor.Wait(Me, 5000, True) Then ' flagged or pulsed
                     If Service.Stopping _
                     OrElse Status <> ServicePlugInStatus.Running Then
                         Exit Do
@@ -218,8 +218,12 @@ Public MustInherit Class ScheduledServicePlugInBase
                 ElseIf Status <> ServicePlugInStatus.Running Then
                     about = ". Service plugin state: " & Me.StatusText
                 Else
-                    m_nextRunAt = Date.Now.AddMilliseconds(CDbl(Me.m_timer.Interval))
-                    m_timer.Enabled = True ' restart
+                    SyncLock Me
+                        If m_timer IsNot Nothing Then
+                            m_nextRunAt = Date.Now.AddMilliseconds(CDbl(Me.m_timer.Interval))
+                            m_timer.Enabled = True ' restart
+                        End If
+                    End SyncLock
                     about = ". Next run at " & Me.NextRunAt.ToString("ddd dd.MM.yyyy HH:mm:ss") & " every " & Format(Me.Every, "#0.####") & " hours"
                 End If
 
