@@ -50,7 +50,8 @@ Public Structure SetPropertyValueMenuKey
             Return True
         End If
         If (values.Length = 2) Then
-            ' An empty name part reaches the constructor, which throws instead of returning False.
+            ' An empty name part cannot be parsed, so it returns False.
+            If (String.IsNullOrEmpty(values(1))) Then Return False
             result = New SetPropertyValueMenuKey(values(1))
             Return True
         End If
