@@ -74,10 +74,15 @@ Public Class SolutionImportWizard
 
       Dim solutions As SystemSolution.SolutionFileHeader() = Nothing
       Try
-        solutions = service.ReadSolutionFileHeaders(fileNames).ToArray
+        ' The headers are read in the given order; fileIndex follows the file being read.
+        solutions = service.ReadSolutionFileHeaders(fileNames.Select(Function(f, i)
+                                                                       fileIndex = i
+                                                                       Return f
+                                                                     End Function)).ToArray
         ' Any exception stops the loop and leaves Continue disabled, so none of the selected
         ' solutions can be imported.
         For Each solution In solutions
+          fileIndex = Array.IndexOf(fileNames, solution.FilePath)
           service.AssertSolutionVersionNewer(solution, Portal)
           Dim solutiontext = GetCaptionByKey("Importing Solution")
           solutiontext = Replace(solutiontext, "[{SolutionName}]", solution.SolutionName)
@@ -313,7 +318,9 @@ Public Class SolutionImportWizard
       ' marked SurviveSessionClose are kept.
       script.AddSQL("DELETE FROM tbw2ItemsLocks WHERE ItemLock_SurviveSessionClose = 0 AND ItemLock_Session_Guid<>'" & Replace(Convert.ToString(Portal.SessionGuid), "'", "''") & "'")
       script.Execute()
-    Catch
+    Catch ex As Exception
+      Portal.Trace.Log(ex, Me)
+      MessageBox.Show(Me, ex.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
     End Try
 
   End Sub
