@@ -39,7 +39,7 @@ Public Class Assembly
         ' Maps the boolean IsOnServer onto the file type list: True gives 3 (ServerDll) and False
         ' gives 2 (ClientDll). Removing the flag afterwards keeps this block from running again on
         ' the same item.
-        If (Not Properties.Exists("UploadFileType")) AndAlso (Properties.Exists("IsOnServer")) Then
+        If Properties.Exists("IsOnServer") Then
             If CBool(Properties("IsOnServer").Value) Then
                 Properties("CurrentFileType").Value = 3
                 Properties("UploadFileType").Value = 3
@@ -105,7 +105,7 @@ Public Class Assembly
                                           ' longer exists throws BW2FileNotFound, carrying the
                                           ' file name.
                                           If sourcePath <> "" AndAlso IO.File.Exists(sourcePath) Then
-                                              Dim fStream As New IO.FileStream(sourcePath, IO.FileMode.Open, IO.FileAccess.Read)
+                                              Using fStream As New IO.FileStream(sourcePath, IO.FileMode.Open, IO.FileAccess.Read)
                                               ' VB array bounds are inclusive, so a 10-byte file
                                               ' gives readBytes(9), indices 0 to 9. The file
                                               ' length must fit in an Integer.
@@ -115,6 +115,7 @@ Public Class Assembly
                                               Properties("UploadFileData").Value = readBytes
                                               Properties("UploadFileCreationDate").Value = IO.File.GetLastWriteTime(sourcePath)
                                               Properties("UploadSolutionVersion").Value = GetSolutionProperty("UploadVersion")
+                                              End Using
                                           ElseIf sourcePath <> "" Then
                                               Dim notFound As New FileAccessException("BW2FileNotFound")
                                               notFound.TranslationItem("Filename") = sourcePath
@@ -147,7 +148,7 @@ Public Class Assembly
                                                   ' The remainder becomes the server file name:
                                                   ' startup C:\App and file C:\App\Plugins\X.dll give
                                                   ' "\Plugins\X.dll".
-                                                  If fileInfo.FullName.StartsWith(appInfo.FullName) = False Then
+                                                  If fileInfo.FullName.StartsWith(appInfo.FullName.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar) = False Then
                                                       Throw New BW2Exception("File must be below the Startup Path")
                                                   Else
                                                       Dim serverFilename = fileInfo.FullName.Substring(appInfo.FullName.Length)
@@ -157,7 +158,7 @@ Public Class Assembly
                                                           ' Remembers the folder so the next dialog opens
                                                           ' there.
                                                           UserSettings.SetValue("BrowseDirectory", fileInfo.DirectoryName)
-                                                          Dim fStream As New IO.FileStream(sourcePath, IO.FileMode.Open, IO.FileAccess.Read)
+                                                          Using fStream As New IO.FileStream(sourcePath, IO.FileMode.Open, IO.FileAccess.Read)
                                                           Dim readBytes(CType(fStream.Length - 1, Integer)) As Byte
                                                           Call fStream.Read(readBytes, 0, CType(fStream.Length, Integer))
                                                           Call fStream.Close()
@@ -194,6 +195,7 @@ Public Class Assembly
                                                           Properties("UploadFileData").Value = readBytes
                                                           Properties("UploadFileCreationDate").Value = fileInfo.LastWriteTime
                                                           Properties("UploadSolutionVersion").Value = GetSolutionProperty("UploadVersion")
+                                                          End Using
                                                       End If
                                                       ' Refresh becomes available once a file has been
                                                       ' chosen, also on an item not saved yet.
