@@ -191,7 +191,7 @@ Public Class DataImporter
         Dim InText As Boolean = False
         Dim Inquotes As Boolean = False
         Dim Doublequote As Boolean = False
-        Dim field As String
+        Dim field As String = ""
 
         ' A line of n characters yields at most n stored fields, because the last field is stored
         ' only when it is not empty.
@@ -494,7 +494,7 @@ Public Class DataImporter
                     Dim val As Object = Nothing
 
                     If (Not Map.SourceName = "") Then
-                        val = data(CInt(m_FileColumnMap(Map.SourceName.ToLower(System.Globalization.CultureInfo.InvariantCulture))))
+                        val = obj(CInt(m_FileColumnMap(Map.SourceName.ToLower(System.Globalization.CultureInfo.InvariantCulture))))
                     End If
 
                     ' Destination.Item_BOID is the ID of the type a lookup property browses, or ""
