@@ -81,6 +81,7 @@ Namespace SystemSolution
             OnAfterSaveItem(DBS, Item.GUID)
           Catch ex As Exception
             BusinessItem.Portal.Trace.Log(ex, BusinessItem)
+            Throw
           Finally
             If Item IsNot Nothing Then
               Item.Close()
@@ -138,7 +139,7 @@ Namespace SystemSolution
               Prop.Value = Value
             End If
           Case BusinessProperty.BusinessPropertyDataTypeEnum.tDecimal
-            Prop.Value = CLng(Value)
+            Prop.Value = CDec(Value)
           Case BusinessProperty.BusinessPropertyDataTypeEnum.tInteger
             Prop.Value = CInt(Value)
           Case BusinessProperty.BusinessPropertyDataTypeEnum.tNone, BusinessProperty.BusinessPropertyDataTypeEnum.tString
