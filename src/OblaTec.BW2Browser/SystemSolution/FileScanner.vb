@@ -59,7 +59,7 @@ Public Class FileScanner
                         End If
                     Next
 
-                    c.Close()
+                    If Not c Is Nothing Then c.Close()
                 End If
             End If
         Next
@@ -84,7 +84,7 @@ Public Class FileScanner
             ' gives "layout" and Substring(0, 3) gives "123". A name like "a.b.layout" yields the
             ' extension "b.layout" and does not match.
             Dim pos = InStr(files(i1).Name, ".")
-            If pos >= 0 Then
+            If pos > 0 Then
                 Select Case files(i1).Name.Substring(pos).ToLower(CultureInfo.InvariantCulture)
                     Case "propdef", "layout"
 
