@@ -460,7 +460,7 @@ Namespace SystemSolution
                         Return "NULL"
                     Else
                         obj = CDec(s)
-                        Return CStr(obj)
+                        Return CDec(obj).ToString(System.Globalization.CultureInfo.InvariantCulture)
                     End If
                 Case BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, BusinessProperty.BusinessPropertyDataTypeEnum.tID
                     If s = "" Then
@@ -586,10 +586,10 @@ Namespace SystemSolution
                         For Each dp As String In a
                             If m_propMap.ContainsKey(dp) Then
 
-                                ' OriginalSource.<column> holds the unconverted text.
-                                ' Source.<column> below holds the SQL literal, or the raw text
-                                ' when a map is used.
-                                colldata("OriginalSource." & m_FileColumns(i)) = CStr(data(i)) & ""
+                                ' OriginalSource.<column> holds the unconverted text with single
+                                ' quotes doubled. Source.<column> below holds the SQL literal, or
+                                ' the raw text with single quotes doubled when a map is used.
+                                colldata("OriginalSource." & m_FileColumns(i)) = Replace(CStr(data(i)) & "", "'", "''")
 
                                 For Each pm As PropertyMapper In m_propMap.ItemArrayList(dp)
                                     If pi1.PropertyInfos.KeyExists(pm.DestinationName) Then
@@ -610,6 +610,8 @@ Namespace SystemSolution
                                                 ' value. The return value is the SQL literal used
                                                 ' for the Source.<column> placeholder.
                                                 value = ValidateSQL(value, pi1.PropertyInfos(pm.DestinationName).m_DataType, values(i))
+                                            Else
+                                                value = Replace(value, "'", "''")
                                             End If
                                         Else
                                             ' A TransformSQL sees the source value as a quoted
@@ -935,6 +937,7 @@ Namespace SystemSolution
 
                                                               Dim c2 As Integer = 0
                                                               m_count = 0
+                                                              Try
 
                                                               Do While r.Read()
                                                                   Dim values() As Object
@@ -976,6 +979,10 @@ Namespace SystemSolution
                                                                           dbs = Portal.CreateDBScript()
                                                                           dbs.AddBeginTransaction()
                                                                           dbs.AddCommitAllTransactionsOnExecute()
+                                                                          If m_ExecuteOnServer Then
+                                                                              dbs.ExecuteOnServer = True
+                                                                              dbs.BlockSize = 10000
+                                                                          End If
                                                                       End If
                                                                   End If
 
@@ -990,7 +997,9 @@ Namespace SystemSolution
                                                               If m_count > 0 Then
                                                                   dbs.Execute()
                                                               End If
+                                                              Finally
                                                               dbs.Dispose()
+                                                              End Try
                                                           Finally
                                                               Try
                                                                   m_oledbc.Close()
