@@ -151,8 +151,10 @@ Namespace SystemSolution
                                     Dim mutationId = CLng(t.GetValue(tupel.Item1, If(tupel.Item2 = True, "Mutation_ID", "Mutation_New_ID")))
                                     ' Row 0 of the deserialized table holds the property values,
                                     ' keyed by property name.
-                                    Dim value = CStr(memoTableHash(mutationId).GetValue(0, propertyKey))
-                                    t.SetValue(tupel.Item1, If(tupel.Item2 = True, "MutationDetail_DisplayText", "MutationDetail_New_DisplayText"), value)
+                                    If memoTableHash.ContainsKey(mutationId) Then
+                                        Dim value = CStr(memoTableHash(mutationId).GetValue(0, propertyKey))
+                                        t.SetValue(tupel.Item1, If(tupel.Item2 = True, "MutationDetail_DisplayText", "MutationDetail_New_DisplayText"), value)
+                                    End If
                                 Next
                             Catch
                             End Try
