@@ -93,6 +93,9 @@ Namespace SystemSolution
 
                 Dim strPatch As String = Me.Portal.Cache.GetItemText(ItemID, "[{BusinessObjectSetting_Patch}]")
 
+                If m_reverseBOGIG.ContainsKey(ItemID) Then
+                    m_boGuidsItemGuids.Remove(CStr(m_reverseBOGIG.Item(ItemID)), ItemID)
+                End If
                 m_boGuidsItemGuids.Add(Me.Portal.Cache.GetItemText(ItemID, "[{BusinessObjectSetting_BusinessObject_Guid}]"), ItemID)
                 ' Remembers the business object GUID so removal can find the multi-value entry
                 ' without reading the item again.
@@ -140,6 +143,8 @@ Namespace SystemSolution
             m_ID_Keys.Clear()
             m_GUID_Keys.Clear()
             m_Guid_Patch.Clear()
+            m_boGuidsItemGuids = New Tools.MultiValueHashtable(True)
+            m_reverseBOGIG.Clear()
             Try
                 If Me.Portal.ConfigurationInfo.BusinessObjectInfos.Exists("ffa6e226-5ddb-498c-94c7-c123e4fe352f") Then ' "Solution Developer"
                     With Me.Portal.ConfigurationInfo.BusinessObjectInfos("ffa6e226-5ddb-498c-94c7-c123e4fe352f")    ' "Solution Developer"
