@@ -209,10 +209,10 @@ Public Class Portal
   ''' Same deferral as the session grid: the lock grid is only marked here.
   ''' </summary>
   Private Sub m_App_ItemLocked1(ByVal ItemID As Long, ByVal boi As Infos.BusinessObjectInfo) Handles m_App.ItemLocked
-    If Visible AndAlso Not Host("TGLocks").NotYetVisible Then m_TGLocksRefreshNeeded = True
+    If Visible AndAlso Not Host("TGLocks") Is Nothing AndAlso Not Host("TGLocks").NotYetVisible Then m_TGLocksRefreshNeeded = True
   End Sub
   Private Sub m_App_ItemUnlocked1(ByVal ItemID As Long, ByVal boi As Infos.BusinessObjectInfo) Handles m_App.ItemUnlocked
-    If Visible AndAlso Not Host("TGLocks").NotYetVisible Then m_TGLocksRefreshNeeded = True
+    If Visible AndAlso Not Host("TGLocks") Is Nothing AndAlso Not Host("TGLocks").NotYetVisible Then m_TGLocksRefreshNeeded = True
   End Sub
 
 
@@ -254,6 +254,7 @@ Public Class Portal
     Dim ttbl = tg.InnerTable
     Dim Count As Integer
     Dim dbs As DBScript = Me.Application.CreateDBScript
+    Try
     dbs.AddBeginTransaction()
     For i As Integer = 0 To ttbl.RowCount - 1
       If ttbl.Rows.Selected(i) Then
@@ -279,7 +280,9 @@ Public Class Portal
       tg.RefreshData()
     End If
     ' The script is disposed even when nothing was queued or the user cancelled.
-    dbs.Dispose()
+    Finally
+      dbs.Dispose()
+    End Try
 
   End Sub
 
@@ -310,9 +313,12 @@ Public Class Portal
     End If
 
     Script.AddCommitAllTransactionsOnExecute()
-    Script.Execute()
-    tgIntegratedSecurityUsers.RefreshData()
-    Script.Dispose()
+    Try
+      Script.Execute()
+      tgIntegratedSecurityUsers.RefreshData()
+    Finally
+      Script.Dispose()
+    End Try
   End Sub
 
   Private Sub ChangePassword()
@@ -448,7 +454,7 @@ Public Class Portal
 
       For j As Int32 = 0 To tabs(i).RowCount - 1
         Dim id As Integer
-        Dim bi As BusinessItem
+        Dim bi As BusinessItem = Nothing
         Try
           r += 1
           Me.Application.StatusProgressPercent = r / Count * 100
