@@ -452,12 +452,12 @@ Public Class ProgressItem
         ' Without an Application, Done does nothing and the dialog stays as it is.
         If Me.Application IsNot Nothing Then
             If KeepOpenAfterProcessDone Then
-                ShowCloseButton()
                 ' A dialog the user already closed is shown again so its Close button is
                 ' reachable.
                 If IsClosed Then
                     Show()
                 End If
+                ShowCloseButton()
             Else
                 Me.Application.Invoke(New System.Windows.Forms.MethodInvoker(AddressOf CallClose), Nothing)
             End If
