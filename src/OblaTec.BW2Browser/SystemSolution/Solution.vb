@@ -130,7 +130,7 @@ Public NotInheritable Class Solution
         bw.Write(tb.RowCount)
         For i = 0 To tb.RowCount - 1
 
-            Dim bi As BusinessObjects.BusinessItem
+            Dim bi As BusinessObjects.BusinessItem = Nothing
 
             Try
                 bi = OpenItem(CType(tb.GetValue(i, IDColumn), Long))
@@ -438,7 +438,7 @@ Public NotInheritable Class Solution
         TableNo = br.ReadInt32
         For i = 1 To TableNo
 
-            Dim bi As BusinessObjects.BusinessItem
+            Dim bi As BusinessObjects.BusinessItem = Nothing
             TableSize = br.ReadInt32()
 
             If (TableSize > 0) Then
@@ -449,11 +449,12 @@ Public NotInheritable Class Solution
 
                     Dim ms As New System.IO.MemoryStream(b)
                     Dim br2 As New System.IO.BinaryReader(ms)
-                    ' Errors from Portal.Import are swallowed here; the entry then counts as not
+                    ' Errors from Portal.Import are traced here; the entry then counts as not
                     ' imported.
                     Try
                         bi = Me.Portal.Import(br2, Me, True)
-                    Catch
+                    Catch exImport As Exception
+                        Me.Portal.Trace.UserTrace(exImport, Me)
                     End Try
 
                     If bi IsNot Nothing Then
@@ -509,7 +510,7 @@ Public NotInheritable Class Solution
     End Sub
 
     ''' <summary>
-    ''' Copies each row's item, points the copy's BusinessSolutionGUID at this solution and saves
+    ''' Copies each row's item, points the copy's solution GUID property at this solution and saves
     ''' it. The source is closed before the copy is saved. A row that cannot be opened is skipped
     ''' but still counted.
     ''' </summary>
@@ -517,7 +518,7 @@ Public NotInheritable Class Solution
 
         For i As Integer = 0 To tb.RowCount - 1
 
-            Dim bi As BusinessObjects.BusinessItem
+            Dim bi As BusinessObjects.BusinessItem = Nothing
 
             Try
                 bi = OpenItem(CType(tb.GetValue(i, IDColumn), Long))
@@ -532,7 +533,11 @@ Public NotInheritable Class Solution
             If bi IsNot Nothing Then
                 Dim biCopy As BusinessItem = bi.Copy()
                 bi.Close()
-                biCopy.Properties("BusinessSolutionGUID").Value = Me.GUID
+                Dim SolPropName As String = "BusinessSolutionGUID"
+                If IDColumn <> "Stream_ID" Then
+                    SolPropName = IDColumn.Substring(0, IDColumn.Length - 3) & "_BusinessSolution_Guid"
+                End If
+                biCopy.Properties(SolPropName).Value = Me.GUID
                 biCopy.Save()
                 biCopy.Close()
             End If
