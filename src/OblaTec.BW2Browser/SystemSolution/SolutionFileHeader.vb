@@ -64,7 +64,9 @@ Namespace SystemSolution
                         br = New BinaryReader(def)
                     End If
                 Catch ex As Exception
-                    ' If the trailer check or decryption throws, the stream is read as
+                    ' Once the stream has been closed for decryption, the original error is rethrown.
+                    If Not fs.CanRead Then Throw
+                    ' If the trailer check throws, the stream is read as
                     ' deflate-compressed instead.
                     Dim def As DeflateStream = New DeflateStream(fs, CompressionMode.Decompress)
                     br = New BinaryReader(def)
