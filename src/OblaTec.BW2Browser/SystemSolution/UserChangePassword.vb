@@ -253,17 +253,26 @@ Namespace SystemSolution
             Dim pwd As String = ""
 
             Using r As RandomNumberGenerator = RandomNumberGenerator.Create()
-                For i As Integer = 1 To GetSecureRandomNumber(r, PasswordMinLength, PasswordMaxLength)
-                    Dim j As Integer = GetSecureRandomNumber(r, 0, 62)
-                    If j < 10 Then
-                        pwd &= Chr(48 + j)
-                    ElseIf j < 36 Then
-                        pwd &= Chr(65 + j - 10)
-                    ElseIf j < 62 Then
-                        pwd &= Chr(97 + j - 10 - 26)
-                    Else
-                        pwd &= "_"
+                For i As Integer = 1 To GetSecureRandomNumber(r, PasswordMinLength, PasswordMaxLength + 1)
+                    Dim j As Integer = GetSecureRandomNumber(r, 0, 63)
+                    If i = 1 Then
+                        j = GetSecureRandomNumber(r, 0, 10)
+                    ElseIf i = 2 Then
+                        j = GetSecureRandomNumber(r, 10, 36)
+                    ElseIf i = 3 Then
+                        j = GetSecureRandomNumber(r, 36, 62)
                     End If
+                    Dim c As String
+                    If j < 10 Then
+                        c = Chr(48 + j)
+                    ElseIf j < 36 Then
+                        c = Chr(65 + j - 10)
+                    ElseIf j < 62 Then
+                        c = Chr(97 + j - 10 - 26)
+                    Else
+                        c = "_"
+                    End If
+                    pwd = pwd.Insert(GetSecureRandomNumber(r, 0, pwd.Length + 1), c)
                 Next
             End Using
 
