@@ -180,7 +180,7 @@ Public Class UserPlattformSettings
 				Else
 					TryExecute(Sub()
 						EMailIntegration.UnregisterAppointmentClient()
-					End Sub, "PrimeAppointmentIntegrationRegistrationFailed", i, True, "EmailIntegrationInformationWin8")
+					End Sub, "PrimeAppointmentIntegrationRegistrationFailed", i, True, "EmailIntegrationDisableInformationWin8")
 				End If
 			End If
 		End Sub)
