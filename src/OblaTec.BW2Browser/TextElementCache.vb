@@ -137,6 +137,7 @@ Public Class TextElementCache
           Me.m_TextElementCacheIDs.Add(ItemID, TextElementKey)
           Me.m_TextElementCacheKeys.Add(TextElementKey, ItemID)
         ElseIf Not Me.m_TextElementCacheKeys.ContainsKey(TextElementKey) Then 'Key Changed
+          Me.m_TextElementCacheKeyValue.Remove(Me.m_TextElementCacheIDs(ItemID))
           Me.m_TextElementCacheKeys.Remove(Me.m_TextElementCacheIDs(ItemID))
           Me.m_TextElementCacheIDs(ItemID) = TextElementKey
           Me.m_TextElementCacheKeys.Add(TextElementKey, ItemID)
