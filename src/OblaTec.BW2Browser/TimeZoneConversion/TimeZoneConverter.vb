@@ -81,9 +81,9 @@ Namespace TimeZoneConversion
           'as long as time zone offset is less then 24 hours, the next behavior allows date shohwn on client to start and finish
           'at the same moment by server local dates. Unless these dates are multidate and they look differently in team versions,
           'no other impact takes place
-          If TimeZoneInfo.ConvertTime(clientTime.Date, m_ServerTimeZone) < clientTime.Date Then
-            ' The one-argument ConvertTime takes the source zone from the Kind, so an Unspecified
-            ' date is read as machine local time, not m_LocalTimeZone.
+          If TimeZoneInfo.ConvertTime(DateTime.SpecifyKind(clientTime.Date, DateTimeKind.Unspecified), m_LocalTimeZone, m_ServerTimeZone) < clientTime.Date Then
+            ' Resetting the kind makes the date count as m_LocalTimeZone time, whatever its
+            ' Kind was.
             Return clientTime.Date.AddDays(-1)
           Else
             Return clientTime.Date.AddDays(1)
