@@ -162,9 +162,16 @@ Namespace Tools
 			If Portal Is Nothing Then Throw New ArgumentNullException("Portals")
 			Dim parix As Integer = m_HT(Parent).Index
 			If Not t.Columns(parix).IDColumn AndAlso t.Columns(parix).DataType <> DataTypeEnum.tString Then Throw New Exception("Parent is not an IDColumn")
-			' Reuses an existing slot. DataType and the m_HT key are left as they were.
-			If ColumnIndex < 0 OrElse ColumnIndex > t.ColumnCount Then Throw New Exception("Index out of range")
+			' Reuses an existing slot. DataType is left as it was, and the m_HT key follows the name.
+			If ColumnIndex < 0 OrElse ColumnIndex >= t.ColumnCount Then Throw New Exception("Index out of range")
 
+			Dim oldName As String = t.Columns(ColumnIndex).Name
+			If oldName <> Name Then
+				Dim col As Column = m_HT(oldName)
+				m_HT.Add(Name, col)
+				m_HT.Remove(oldName)
+				col.m_Name = Name
+			End If
 			t.Columns(ColumnIndex).Name = Name
 			t.Columns(ColumnIndex).SetCapacity(t.RowCapacity)
 			t.Columns(ColumnIndex).Parent = parix
@@ -173,6 +180,17 @@ Namespace Tools
 			t.Columns(ColumnIndex).TranslateFormat = TranslateFormat
 			t.Columns(ColumnIndex).Translation = Translation
 			t.Columns(ColumnIndex).FullTranslateStatement = FullTranslateStatement
+
+			For i As Integer = 0 To t.ColumnCount - 1
+				Dim n As Integer = 0
+				For j As Integer = 0 To t.Columns(i).ChildCount - 1
+					If t.Columns(i).Children(j) <> ColumnIndex Then
+						t.Columns(i).Children(n) = t.Columns(i).Children(j)
+						n += 1
+					End If
+				Next
+				t.Columns(i).ChildCount = n
+			Next
 
 			If t.Columns(parix).Children Is Nothing Then
 				ReDim t.Columns(parix).Children(0)
@@ -199,7 +217,7 @@ Namespace Tools
 				t = m_Table.m_T
 				If t.Columns(parix).ChildCount > 0 Then
 					If Not t.Columns(parix).IDColumn AndAlso t.Columns(parix).DataType <> DataTypeEnum.tString Then Throw New Exception("Parent is not an IDColumn")
-					If ColumnIndex < 0 OrElse ColumnIndex > t.ColumnCount Then Throw New Exception("Index out of range")
+					If ColumnIndex < 0 OrElse ColumnIndex >= t.ColumnCount Then Throw New Exception("Index out of range")
 					For i As Integer = 0 To t.Columns(parix).ChildCount - 1
 						If t.Columns(parix).Children(i) = LastColumnIndex Then
 							t.Columns(parix).Children(i) = ColumnIndex
@@ -232,6 +250,20 @@ Namespace Tools
 				Else
 					Me.m_HT.Remove(c.Name)
 				End If
+			Next
+			Dim dix As Integer = c.m_Index
+			For i As Integer = 0 To cix - 1
+				Dim n As Integer = 0
+				For j As Integer = 0 To ncols(i).ChildCount - 1
+					Dim ch As Integer = ncols(i).Children(j)
+					If ch <> dix Then
+						If ch > dix Then ch -= 1
+						ncols(ch).Parent = i
+						ncols(i).Children(n) = ch
+						n += 1
+					End If
+				Next
+				ncols(i).ChildCount = n
 			Next
 			t.ColumnCount = cix
 			t.Columns = ncols
