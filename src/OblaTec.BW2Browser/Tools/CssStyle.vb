@@ -43,7 +43,7 @@ Namespace Tools
 
                 ' Every declaration must end in ";" to be read. Hex colours must be six uppercase
                 ' digits, and rgb() must be written without spaces, for example "rgb(10,20,30)".
-                Dim mcAttributes As MatchCollection = Regex.Matches(objStyle.Groups("styles").Value, "[\s\n\r]*(?<key>[a-zA-Z0-9\-]+)\s*:\s*(?:(?<value>[a-zA-Z0-9]+)|(?<rgb>rgb\((?<red>[0-9]+),(?<green>[0-9]+),(?<blue>[0-9]+)\))|(?<hex>\#(?<red>[0-9A-F]{2})(?<green>[0-9A-F]{2})(?<blue>[0-9A-F]{2})))\s*;+[\s\n\r]*")
+                Dim mcAttributes As MatchCollection = Regex.Matches(objStyle.Groups("styles").Value, "[\s\n\r]*(?<key>[a-zA-Z0-9\-]+)\s*:\s*(?:(?<value>[a-zA-Z0-9.]+(?: +[a-zA-Z0-9.]+)*)|(?<rgb>rgb\((?<red>[0-9]+),(?<green>[0-9]+),(?<blue>[0-9]+)\))|(?<hex>\#(?<red>[0-9A-F]{2})(?<green>[0-9A-F]{2})(?<blue>[0-9A-F]{2})))\s*;+[\s\n\r]*")
                 Dim SName As String = objStyle.Groups("name").Value
                 ' Font name and size start from the application's current style, so a rule without
                 ' font-family or font-size keeps those values.
@@ -57,8 +57,9 @@ Namespace Tools
                         Case "font-family"
                             FontName = objAttribute.Groups("value").Value
                         Case "font-size"
-                            ' Non-digits are stripped, so "12px" becomes 12.
-                            FontSize = Regex.Replace(objAttribute.Groups("value").Value, "[^\d]+", "")
+                            ' Characters other than digits and the decimal point are stripped, so "12px" becomes 12.
+                            Dim parsedSize As Single
+                            If Single.TryParse(Regex.Replace(objAttribute.Groups("value").Value, "[^\d.]+", ""), System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, parsedSize) Then FontSize = parsedSize
                         Case "color"
                             If objAttribute.Groups("rgb").Value <> String.Empty Then
                                 ' Each channel string is converted to an Integer. A value over 255
@@ -88,13 +89,14 @@ Namespace Tools
                         Case "text-align"
                             Select Case objAttribute.Groups("value").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture)
                                 Case "right" : NewStyle.TextAlign = HorizontalAlignment.Right
+                                Case "center" : NewStyle.TextAlign = HorizontalAlignment.Center
                                 Case "justify" : NewStyle.TextAlign = HorizontalAlignment.Center
                                 Case Else : NewStyle.TextAlign = HorizontalAlignment.Left
                             End Select
                         Case "list-style-position"
                             NewStyle.BulletIndent = objAttribute.Groups("value").Value
                         Case "text-indent"
-                            NewStyle.TextIndent = Regex.Replace(objAttribute.Groups("value").Value, "[^\d]+", "")
+                            NewStyle.TextIndent = Regex.Replace(objAttribute.Groups("value").Value, "\.\d*|[^\d]+", "")
 
                     End Select
                 Next
@@ -248,7 +250,7 @@ Namespace Tools
 
                 newStyle &= style.Name & "{"
                 newStyle &= " font-family: " & style.Font.Name & ";"
-                newStyle &= " font-size: " & style.Font.Size.ToString & "px;"
+                newStyle &= " font-size: " & style.Font.Size.ToString(System.Globalization.CultureInfo.InvariantCulture) & "px;"
                 If style.Color.IsNamedColor Then
                     newStyle &= " color: " & style.Color.Name & ";"
                 Else
