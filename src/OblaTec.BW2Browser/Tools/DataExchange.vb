@@ -16,8 +16,13 @@ Namespace Tools
             ReDim Buffer(bufferSize - 1)
             Dim ObjId As Long = 0
             Dim n As Integer = 0
+            Dim r As Integer = 0
             Do
-                n = data.Read(Buffer, 0, Buffer.Length)
+                n = 0
+                Do
+                    r = data.Read(Buffer, n, Buffer.Length - n)
+                    n += r
+                Loop While r > 0 AndAlso n < Buffer.Length
                 If n = 0 Then
                     'notify about end of stream
                     'no exact end of stream marker
