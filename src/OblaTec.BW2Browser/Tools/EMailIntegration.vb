@@ -212,7 +212,7 @@ Tryagain:
                         'Just in case "to" was used instead of recipient in the address
                         'To doesn't have to be url encoded
                         strRecipients = ArgsCol("to")
-                        If Not String.IsNullOrEmpty(strRecipients) Then objResult.ToEmailAddress &= ";" & Join(SplitEmailAddresses(strRecipients, False), ";")
+                        If Not String.IsNullOrEmpty(strRecipients) Then objResult.ToEmailAddress &= If(String.IsNullOrEmpty(objResult.ToEmailAddress), "", ";") & Join(SplitEmailAddresses(strRecipients, False), ";")
 
                         strRecipients = ArgsCol("cc")
                         ' CC and BCC stay Nothing when absent, unlike To, Subject and Body, which
@@ -294,11 +294,12 @@ Tryagain:
                 procStart.Verb = "runas"
             End If
 
-            Dim proc As Process = Process.Start(procStart)
-            ' If the process is still running after 10 seconds, reading ExitCode throws
-            ' InvalidOperationException.
-            proc.WaitForExit(10000)
-            Return proc.ExitCode
+            Using proc As Process = Process.Start(procStart)
+                ' If the process is still running after 10 seconds, reading ExitCode throws
+                ' InvalidOperationException.
+                proc.WaitForExit(10000)
+                Return proc.ExitCode
+            End Using
         End If
 
         Return 2 'ERROR_FILE_NOT_FOUND
