@@ -16,7 +16,7 @@ Public Class ExpressionSolver
             ' what the caller passed in.
             strExpression = Expression
             If PrepareEquation(Expression) Then
-                Calculate = FormattedCalc(Expression, d)
+                If Not FormattedCalc(Expression, d) Then Throw New Exception("The expressionsion '" & strExpression & "' could not be solved!")
                 Return d
             Else
                 Throw New Exception("The expressionsion '" & Expression & "' could not be solved!")
@@ -66,12 +66,12 @@ Public Class ExpressionSolver
         ' "2*7^2" becomes "2*49" and then "98".
         If SimplifyOperator(Equation, "^") = False Then GoTo ErrHandler
         If SimplifyOperator(Equation, "/") = False Then GoTo ErrHandler
-        If SimplifyOperator(Equation, "\") = False Then GoTo ErrHandler
         If SimplifyOperator(Equation, "*") = False Then GoTo ErrHandler
+        If SimplifyOperator(Equation, "\") = False Then GoTo ErrHandler
         If SimplifyOperator(Equation, "-") = False Then GoTo ErrHandler
         If SimplifyOperator(Equation, "+") = False Then GoTo ErrHandler
         'simplify everything at the most top level via order of operations
-        Solution = CDbl(Equation)
+        Solution = CDec(Equation)
         Return True
 ErrHandler:
         Solution = Nothing
@@ -229,12 +229,12 @@ ErrHandler:
                 ' A minus with nothing numeric before it belongs to the operand as its sign.
                 If GetOperand(Equation, e, d) = False Then e = e - 1
             End If
-            ' An empty substring makes CDbl fail, and that failure is how "no operand here" is
+            ' An empty substring makes CDec fail, and that failure is how "no operand here" is
             ' reported.
-            Operand = CDbl(Mid(Equation, e + 1, Location - e - 1))
+            Operand = CDec(Mid(Equation, e + 1, Location - e - 1))
             Return True
         Else
-            Operand = CDbl(Mid(Equation, Location + 1, e - Location - 1))
+            Operand = CDec(Mid(Equation, Location + 1, e - Location - 1))
             Return True
         End If
 ErrHandler:
@@ -281,7 +281,7 @@ ErrHandler:
                 Exit Do
             End If
         Loop
-        ' An empty expression also passes here, but it fails later when CDbl reads it.
+        ' An empty expression also passes here, but it fails later when CDec reads it.
         If l = 0 Then
             'the correct number of parenthesis means that they are paired properly
             Return True
