@@ -127,7 +127,7 @@ Public Class FormattedTextConverter
 			If tmpBullets.IndexOf(i) >= 0 Then isBulleted = Not isBulleted
 			tmpStrings = paragraphs(i)
 			tmpStyles = paragraphsStyles(i)
-			If isBulleted Then Continue For
+			If isBulleted Then previousParagraph = Nothing : Continue For
 			Dim newParagraphStyle As Style = Nothing
 			For Each s As Style In tmpStyles
 				If Not s Is Nothing AndAlso String.Equals(s.TagName, "p", StringComparison.InvariantCultureIgnoreCase) Then
@@ -151,6 +151,8 @@ Public Class FormattedTextConverter
 					tmpStyles.InsertRange(0, paragraphsStyles(i - 1))
 					paragraphsToRemove.Add(i - 1)
 				End If
+			Else
+				previousParagraph = Nothing
 			End If
 		Next
 
@@ -225,6 +227,7 @@ Public Class FormattedTextConverter
 			End If
 			newParagraphStyle = Nothing
 		Next
+		rtb.Dispose()
 		' The language attribute takes the place of the <!lang> marker in the opening tag.
 		' Html2RtfInner reads it back only from that opening tag.
 		If lang = "" Then
@@ -237,7 +240,9 @@ Public Class FormattedTextConverter
 	Public Shared Function Html2Rtf(ByVal rtcHtml As String, ByVal usedStyle As CssStyle, ByRef ImageList As Dictionary(Of Integer, Object), ByRef lang As String) As String
 		Dim tmp As New RichTextBox
 		Html2RtfInner(rtcHtml, tmp, usedStyle, ImageList, False, lang)
-		Return tmp.Rtf
+		Dim result As String = tmp.Rtf
+		tmp.Dispose()
+		Return result
 	End Function
 
 	Public Shared Sub Html2Rtf4CopyPaste(ByVal rtcHtml As String, ByVal rtb As RichTextBox, ByVal usedStyles As CssStyle, ByRef ImageList As Dictionary(Of Integer, Object))
@@ -349,6 +354,21 @@ Public Class FormattedTextConverter
 						End If
 
 						tagsStyles.Push(s)
+					Else
+						Dim tagKey As String = bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture)
+						If bw2tags(i).Groups("tagClose").Value = "" AndAlso (tagKey = "p" OrElse tagKey = "li") Then
+							If IsCopyPaste Then
+								If IsFirstListParagraph = False Then
+									IsFirstListParagraph = True
+								Else
+									rtb.Select(rtb.SelectionStart + rtb.SelectionLength, 0)
+									rtb.SelectedText &= vbCrLf
+								End If
+							ElseIf Not rtb.Text = "" Then
+								rtb.Select(rtb.TextLength, 0)
+								rtb.SelectedText &= vbCrLf
+							End If
+						End If
 					End If
 				Else
 					If bw2tags(i).Groups("tagName").Value.ToLower(System.Globalization.CultureInfo.InvariantCulture) = "ul" Then IsList = False
@@ -375,11 +395,18 @@ Public Class FormattedTextConverter
 							' when text precedes the cursor, and the last one when text follows
 							' it. There the target paragraph's p or li style is used.
 							If ((Not tagStyle.Key = "p" AndAlso Not tagStyle.Key = "li") Or (IsFirstParagraph And IsLastParagraph) Or (IsFirstParagraph And cntEmptyBR = 0) Or (IsLastParagraph And cntEmptyBR = nParagraph - 1) Or (cntEmptyBR > 0 And cntEmptyBR < nParagraph - 1)) Then
-								rtb.SelectionFont = tagStyle.Value.Font
-								rtb.SelectionColor = tagStyle.Value.Color
+								If Not tagStyle.Value Is Nothing Then
+									rtb.SelectionFont = tagStyle.Value.Font
+									rtb.SelectionColor = tagStyle.Value.Color
+								End If
 							ElseIf tagStyle.Key = "li" Then
-								rtb.SelectionFont = listParagraphStyle.Font
-								rtb.SelectionColor = listParagraphStyle.Color
+								If Not listParagraphStyle Is Nothing Then
+									rtb.SelectionFont = listParagraphStyle.Font
+									rtb.SelectionColor = listParagraphStyle.Color
+								ElseIf Not tagStyle.Value Is Nothing Then
+									rtb.SelectionFont = tagStyle.Value.Font
+									rtb.SelectionColor = tagStyle.Value.Color
+								End If
 							Else
 								If Not paragraphStyle Is Nothing Then
 									rtb.SelectionFont = paragraphStyle.Font
@@ -544,6 +571,8 @@ Public Class FormattedTextConverter
 			'find start position of paragraph 
 			Do
 				If Asc(rtb.SelectedText) <> 10 Then
+					s = GetStyleInCss(rtb, currentStyle, IIf(rtb.SelectionBullet, "li", "p"))
+					If Not s Is Nothing AndAlso s.TagName = IIf(rtb.SelectionBullet, "li", "p") Then rtb.Dispose() : Return s
 					fine -= 1
 					'check for first char of text
 					If fine = 0 Then
@@ -554,8 +583,6 @@ Public Class FormattedTextConverter
 				Else
 					Exit Do
 				End If
-				s = GetStyleInCss(rtb, currentStyle, IIf(rtb.SelectionBullet, "li", "p"))
-				If Not s Is Nothing AndAlso s.TagName = IIf(rtb.SelectionBullet, "li", "p") Then Return s
 			Loop
 		End If
 		startCharPos = fine
@@ -574,10 +601,11 @@ Public Class FormattedTextConverter
 					Exit Do
 				End If
 				s = GetStyleInCss(rtb, currentStyle, IIf(rtb.SelectionBullet, "li", "p"))
-				If Not s Is Nothing AndAlso s.TagName = IIf(rtb.SelectionBullet, "li", "p") Then Return s
+				If Not s Is Nothing AndAlso s.TagName = IIf(rtb.SelectionBullet, "li", "p") Then rtb.Dispose() : Return s
 			Loop
 		End If
 		SelectCharQty = fine - startCharPos + 1
+		rtb.Dispose()
 		Return Nothing
 	End Function
 
@@ -598,7 +626,8 @@ Public Class FormattedTextConverter
 		End While
 
 		i = inizio
-		While i < RichTextControl.TextLength - 1
+		EParola = RichTextControl.TextLength - SParola
+		While i < RichTextControl.TextLength
 			ch = RichTextControl.Text(i)
 			If ch = " " Or ch = vbTab Or Asc(ch) = 10 Then EParola = i - SParola : Exit While
 			i = i + 1
@@ -616,7 +645,7 @@ Public Class FormattedTextConverter
 		'select one char 
 		rtb.Select(IIf(cursor < 0, RichTextControl.SelectionStart, cursor), 0)
 		With rtb
-			inizio = RichTextControl.SelectionStart
+			inizio = .SelectionStart
 			fine = inizio
 			If fine <> 0 Then
 				.Select(fine - 1, 1)
@@ -637,9 +666,9 @@ Public Class FormattedTextConverter
 			End If
 			startCharPos = fine
 
-			fine = RichTextControl.SelectionStart + RichTextControl.SelectedText.Length - 1
+			fine = IIf(cursor < 0, Math.Max(inizio, RichTextControl.SelectionStart + RichTextControl.SelectedText.Length - 1), inizio)
 
-			If fine <= .TextLength Then
+			If fine < .TextLength Then
 				.Select(fine, 1)
 				'find ending position of paragraph 
 				Do
@@ -655,6 +684,7 @@ Public Class FormattedTextConverter
 				Loop
 			End If
 		End With
+		rtb.Dispose()
 		' The selection includes the closing line feed: in "ab", line feed, "cd" with the cursor
 		' at 1, it starts at 0 and spans 3 characters.
 		SelectCharQty = fine - startCharPos + 1
@@ -736,6 +766,7 @@ Public Class FormattedTextConverter
 				' fail to decode.
 				bitmap.Save(Path.Combine(imagePath, "img" & index.ToString("00000") & ".png"), ImageFormat.Png)
 				BW2Html = BW2Html.Insert(img.Index, "<img width=""" & s.Width.ToString & """ height=""" & s.Height.ToString & """ src=""file:\\" & Path.Combine(imagePath, "img" & index.ToString("00000") & ".png") & """/>")
+				bitmap.Dispose()
 			End If
 			' Searching again from the start ends because the rewritten tag uses src and no longer
 			' matches. An image that cannot be decoded is simply removed.
