@@ -291,11 +291,11 @@ Namespace Tools
             Dim SourceTopIndex As Integer = SourceIDs.GetUpperBound(0)
             Dim TargetTopIndex As Integer = TargetIDs.GetUpperBound(0)
             For i = x To SourceTopIndex
-                al(i - x) = SourceIDs(SourceTopIndex - i)
+                al(i - x) = SourceIDs(SourceTopIndex - i + x)
             Next
 
             For i = x To TargetTopIndex
-                al(i - x + SourceTopIndex - x + 1) = TargetIDs(TargetTopIndex - i)
+                al(i - x + SourceTopIndex - x + 1) = TargetIDs(TargetTopIndex - i + x)
             Next
             'add the rest of the source lists
             For i = x - 1 To 0 Step -1
@@ -764,12 +764,20 @@ Namespace Tools
                         'check if next id is here
                         Dim NextTargetIDOrder As Decimal = Me.LookupValue(NextTargetID, OrderColumn)
                         If DropIntention = DropIntention.DropAsFirstChild OrElse DropIntention = DropIntention.DropAsLastChild Then
-                            newOrder = NextTargetIDOrder + 1
+                            If DropIntention = DropIntention.DropAsFirstChild Then
+                                newOrder = Me.GetCalculatedOrder(0, NextTargetIDOrder, MinOrderValue)
+                            Else
+                                newOrder = NextTargetIDOrder + 1
+                            End If
                         Else
                             newOrder = Me.GetCalculatedOrder(TargetIDOrder, NextTargetIDOrder, MinOrderValue)
                         End If
                     Else
-                        newOrder = TargetIDOrder + 1
+                        If DropIntention = DropIntention.DropBefore Then
+                            newOrder = Me.GetCalculatedOrder(0, TargetIDOrder, MinOrderValue)
+                        Else
+                            newOrder = TargetIDOrder + 1
+                        End If
                     End If
 
                     ' Catches the MinValue signal from GetCalculatedOrder, e.g. neighbours 2 and
