@@ -145,12 +145,12 @@ Namespace Tools
 			AddHTMLEntity("¢"c, "&cent;")
 			AddHTMLEntity("£"c, "&pound;")
 			AddHTMLEntity("¥"c, "&yen;")
-			AddHTMLEntity("§"c, "&section;")
+			AddHTMLEntity("§"c, "&sect;")
 			AddHTMLEntity("©"c, "&copy;")
 			AddHTMLEntity("ª"c, "&ordf;")
 			AddHTMLEntity("º"c, "&ordm;")
-			AddHTMLEntity("«"c, "&laquot;")
-			AddHTMLEntity("»"c, "&raquot;")
+			AddHTMLEntity("«"c, "&laquo;")
+			AddHTMLEntity("»"c, "&raquo;")
 			AddHTMLEntity("¬"c, "&not;")
 			AddHTMLEntity("®"c, "&reg;")
 			AddHTMLEntity("™"c, "&trade;")
@@ -424,6 +424,7 @@ Namespace Tools
 				encStart = tagStartRx
 				tagStart = IndexOfTagOrComment(s, encStart, tagStartRx)
 				If tagStartRx = tagStart Then
+					sb.Append(s, encStart, s.Length - encStart)
 					Exit While
 				End If
 			End While
@@ -471,6 +472,7 @@ Namespace Tools
 				encStart = tagStartRx
 				tagStart = IndexOfTagOrComment(s, encStart, tagStartRx)
 				If tagStartRx = tagStart Then
+					sb.Append(s, encStart, s.Length - encStart)
 					Exit While
 				End If
 			End While
@@ -544,7 +546,7 @@ Namespace Tools
 		' replace the inline image base path
 		Public Shared Function PatchEmbeddedImageBasePath(ByVal doc As String, ByVal imagePath As String) As String
 			If doc.IndexOf("<base", StringComparison.InvariantCultureIgnoreCase) >= 0 AndAlso Not String.IsNullOrEmpty(imagePath) Then
-				Dim srcRegex As New Regex("src[\\s]*=[\\s]*([""'])Temp_files[\\/]")
+				Dim srcRegex As New Regex("src\s*=\s*([""'])Temp_files[\\/]")
 				doc = srcRegex.Replace(doc, "src=$1file:///" + imagePath + Path.DirectorySeparatorChar)
 			End If
 			Return doc
@@ -627,6 +629,7 @@ Namespace Tools
 			Dim trx As Integer = 0
 			While iix >= 0
 				sb.Append(doc, trx, iix - trx)
+				trx = iix
 				If doc.Chars(iix + prefl) <> ControlChars.Quote Then Exit While
 				Dim ix As Integer = doc.IndexOf(ControlChars.Quote, iix + prefl + 1)
 				If ix < 0 Then
@@ -693,8 +696,8 @@ Namespace Tools
 			' The placeholders and the formatted offsets are both ten digits, so the replacements
 			' keep the header length unchanged and the offsets stay valid. The header is 84
 			' characters, so StartFragment becomes 0000000084 and EndFragment is 84 plus the
-			' length of HTMLText.
-			ClipboardHeaderWithOffset = Replace(ClipboardHeaderWithOffset, "EndFragment:0000000000", "EndFragment:" & Format$(Len(ClipboardHeaderWithOffset), "0000000000"))
+			' UTF-8 byte length of HTMLText.
+			ClipboardHeaderWithOffset = Replace(ClipboardHeaderWithOffset, "EndFragment:0000000000", "EndFragment:" & Format$(Encoding.UTF8.GetByteCount(ClipboardHeaderWithOffset), "0000000000"))
 			' Put the text on the clipboard using the HTML Format flag
 			Dim ms As MemoryStream = New MemoryStream(Encoding.UTF8.GetBytes(ClipboardHeaderWithOffset), False)
 			' False means the data is not left on the clipboard after the application exits.
