@@ -19,9 +19,15 @@ Class LDAP
 
     connection.Open("ADs Provider")
 
+    Dim command As Object = CreateObject("ADODB.Command")
+
+    command.ActiveConnection = connection
     ' Command text for the ADSI OLE DB provider is "<base>;filter;attributes;scope", and subtree
     ' searches every object below the base.
-    Return connection.Execute("<" & path & ">;" & filter & ";" & attributes & ";subtree")
+    command.CommandText = "<" & path & ">;" & filter & ";" & attributes & ";subtree"
+    command.Properties("Page Size").Value = 1000
+
+    Return command.Execute()
   End Function
 
   Private Shared Function EscapeFilterValue(ByVal value As String) As String
@@ -37,9 +43,8 @@ Class LDAP
   Public Shared Function GetUserGuid() As String
     Try
       Dim parts() As String = Split(System.Environment.GetEnvironmentVariable("USERDNSDOMAIN"), ".")
-      ' Only the last two labels of the DNS domain are used, so "A.B.C" gives "DC=B,DC=C"; fewer
-      ' than two labels throws, and the catch returns "".
-      Dim path As String = "LDAP://DC=" & parts(parts.Length - 2) & ",DC=" & parts(parts.Length - 1)
+      ' Every label of the DNS domain becomes a DC component, so "A.B.C" gives "DC=A,DC=B,DC=C".
+      Dim path As String = "LDAP://DC=" & String.Join(",DC=", parts)
       Dim result As Object = Search(path, "(&(objectClass=user)(samaccountname=" & System.Environment.UserName & "))", "objectguid")
 
       If Not (result.EOF()) Then
@@ -80,7 +85,7 @@ Class LDAP
   Public Shared Function GetUserGuid(ByVal SamAccountName As String) As String
     Try
       Dim parts() As String = Split(System.Environment.GetEnvironmentVariable("USERDNSDOMAIN"), ".")
-      Dim path As String = "LDAP://DC=" & parts(parts.Length - 2) & ",DC=" & parts(parts.Length - 1)
+      Dim path As String = "LDAP://DC=" & String.Join(",DC=", parts)
       Dim result As Object = Search(path, "(&(objectClass=user)(samaccountname=" & EscapeFilterValue(SamAccountName) & "))", "objectguid")
 
       If Not (result.EOF()) Then
@@ -96,7 +101,7 @@ Class LDAP
   Public Shared Function GetUserGuidByPricipalName(ByVal PrincipalName As String) As String
     Try
       Dim parts() As String = Split(System.Environment.GetEnvironmentVariable("USERDNSDOMAIN"), ".")
-      Dim path As String = "LDAP://DC=" & parts(parts.Length - 2) & ",DC=" & parts(parts.Length - 1)
+      Dim path As String = "LDAP://DC=" & String.Join(",DC=", parts)
       Dim result As Object = Search(path, "(&(objectClass=user)(userprincipalname=" & EscapeFilterValue(PrincipalName) & "))", "objectguid")
 
       If Not (result.EOF()) Then
@@ -114,7 +119,7 @@ Class LDAP
 
     Try
       Dim parts() As String = Split(System.Environment.GetEnvironmentVariable("USERDNSDOMAIN"), ".")
-      Dim path As String = "LDAP://DC=" & parts(parts.Length - 2) & ",DC=" & parts(parts.Length - 1)
+      Dim path As String = "LDAP://DC=" & String.Join(",DC=", parts)
       Dim result As Object = Search(path, "(objectClass=user)", "objectguid,samaccountname,userprincipalname")
 
       ' Any exception here, such as a duplicate key from Hashtable.Add, ends the loop, and the
@@ -124,7 +129,7 @@ Class LDAP
 
         ' GUID string is the key, and account and principal name are packed into one value with
         ' ";!;" as the separator, split again below.
-        mappings.Add(guid.ToString(), CStr(result.Fields(1).Value) & ";!;" & CStr(result.Fields(2).Value))
+        mappings.Add(guid.ToString(), CStr(result.Fields(1).Value) & ";!;" & Convert.ToString(result.Fields(2).Value))
 
         result.MoveNext()
       End While
@@ -164,7 +169,13 @@ Class LDAP
       If Not (result.EOF()) Then
         Dim parts As String = result.Fields(0).Value
 
-        result = Search("LDAP://" & parts, "(&(objectClass=user)(objectguid=" & EscapeFilterValue(UserGuid) & "))", "objectguid")
+        Dim guidFilter As String = ""
+
+        For Each b As Byte In New System.Guid(UserGuid).ToByteArray()
+          guidFilter &= "\" & b.ToString("x2")
+        Next
+
+        result = Search("LDAP://" & parts, "(&(objectClass=user)(objectguid=" & guidFilter & "))", "objectguid")
 
         If Not (result.EOF()) Then
           ' Guid.ToString yields lowercase, so the comparison ignores case so that an uppercase
