@@ -264,12 +264,12 @@ Namespace Tools
                 If Not m_Items(ctr).Separator Then
                     ' VB converts True to -1, so -(m_ScrollV.Visible) is 1 when the scrollbar
                     ' shows and 0 otherwise. Only a visible scrollbar's width is subtracted.
-                    m_ItemPositions(cyindex).Rect = New Drawing.Rectangle(x, cy, Me.Size.Width - x - m_RightBorder + (-(m_ScrollV.Visible)) * m_ScrollV.Size.Width, m_RowHeight)
+                    m_ItemPositions(cyindex).Rect = New Drawing.Rectangle(x, cy, Me.Size.Width - x - m_RightBorder - (-(m_ScrollV.Visible)) * m_ScrollV.Size.Width, m_RowHeight)
                 Else
                     ' A separator's rectangle starts 2 px below its slot and is SeparatorSize
                     ' high. The slot advances by SeparatorSize + 2 (see sepDim), matching the
                     ' separator height used in OnResize.
-                    m_ItemPositions(cyindex).Rect = New Drawing.Rectangle(x, cy + keyedSeparator, Me.Size.Width - x - m_RightBorder + (-(m_ScrollV.Visible)) * m_ScrollV.Size.Width, m_SeparatorSize)
+                    m_ItemPositions(cyindex).Rect = New Drawing.Rectangle(x, cy + keyedSeparator, Me.Size.Width - x - m_RightBorder - (-(m_ScrollV.Visible)) * m_ScrollV.Size.Width, m_SeparatorSize)
                 End If
                 If Not m_Items(ctr).Separator Then
                     If Not m_Items(ctr).Enabled Then
@@ -298,7 +298,7 @@ Namespace Tools
                             State = State And (Not OblaTec.BW2Browser.Skin.ControlState.Hover)
                         End If
                     End If
-                    Me.Skin.ControlSkin.DrawListBoxElement(Draw, New Drawing.Rectangle(m_LeftBorder, cy + 1, Me.Size.Width - m_LeftBorder - m_RightBorder + (-(m_ScrollV.Visible)) * m_ScrollV.Size.Width, m_RowHeight - 1), State)
+                    Me.Skin.ControlSkin.DrawListBoxElement(Draw, New Drawing.Rectangle(m_LeftBorder, cy + 1, Me.Size.Width - m_LeftBorder - m_RightBorder - (-(m_ScrollV.Visible)) * m_ScrollV.Size.Width, m_RowHeight - 1), State)
                     If m_Items.Type = ListItems.ListItemsType.MultiSelect Then
                         If m_Items(ctr).Selected Then
                             Me.Skin.ControlSkin.DrawImage(Draw, New Drawing.Rectangle(1, cy, Me.Size.Width, m_RowHeight), m_PicTrueKey, State, New Skin.IconInfo(OblaTec.BW2Browser.Skin.IconAlignment.Left, OblaTec.BW2Browser.Skin.IconAlignment.Center))
@@ -380,7 +380,7 @@ Namespace Tools
         ' order must match OnGetLayoutStream.
         If Version > 3 Then
             Dim visible As Boolean = reader.ReadByte
-            m_TB.Visible = visible
+            If m_TB IsNot Nothing Then m_TB.Visible = visible
             m_ShowAddRemove = reader.ReadByte
             m_ShowUpDown = reader.ReadByte
         End If
@@ -649,7 +649,7 @@ Namespace Tools
                         Next
                     Else
                         For x As Int32 = yPosition - 1 To 0 Step -1
-                            visibleItems -= 1
+                            visibleItems += 1
                             If m_Items(x).Enabled = True Then
                                 yPosition = m_SelectedIndex - visibleItems
                                 Exit For
@@ -696,6 +696,7 @@ Namespace Tools
                 SelectListItem(yPosition)
             Case Windows.Forms.Keys.Home
                 If m_ScrollV.Visible Then m_ScrollV.Value = m_ScrollV.Min
+                If m_Items.Count = 0 Then Exit Sub
                 Dim yPosition As Int32 = 0
                 If Not m_Items(yPosition).Enabled Then
                     For x As Int32 = 1 To m_Items.Count - 1
@@ -708,6 +709,7 @@ Namespace Tools
                 SelectListItem(yPosition)
             Case Windows.Forms.Keys.End
                 If m_ScrollV.Visible Then m_ScrollV.Value = m_ScrollV.Max
+                If m_Items.Count = 0 Then Exit Sub
                 Dim yPosition As Int32 = m_Items.Count - 1
                 If Not m_Items(yPosition).Enabled Then
                     For x As Int32 = m_Items.Count - 1 To 0 Step -1
@@ -733,7 +735,7 @@ Namespace Tools
                     Dim firstOccurenceOfTheLetter As Boolean = False
                     ' The search starts after the current selection and wraps to the top once.
                     Dim basePosition As Int32 = m_SelectedIndex
-                    If basePosition < 0 Then basePosition = 0
+                    If basePosition < 0 Then basePosition = -1
 
                     For index As Int32 = basePosition + 1 To m_Items.Count - 1
                         If m_Items(index).m_CurrentCaption.StartsWith(letter, StringComparison.InvariantCultureIgnoreCase) Then
@@ -940,12 +942,14 @@ Namespace Tools
                 Dim SelectedItem As ListItem = m_Items.SelectedItem
                 SelectedItem.Selected = False
                 m_Items.Remove(SelectedItem)
+                Dim removedIndex As Int32 = m_SelectedIndex
+                m_SelectedIndex = -1
                 If m_Items.Count > 0 Then
                     ' After a removal, the previous item is selected only if it is enabled.
                     ' Otherwise nothing is selected. Removing the first item leaves no selection.
-                    If m_SelectedIndex > 0 Then ' there are items before selected (deleted) item
-                        If m_Items(m_SelectedIndex - 1).Enabled Then
-                            m_SelectedIndex -= 1 ' choose item before
+                    If removedIndex > 0 Then ' there are items before selected (deleted) item
+                        If m_Items(removedIndex - 1).Enabled Then
+                            m_SelectedIndex = removedIndex - 1 ' choose item before
                             m_Items(m_SelectedIndex).Selected = True
                         End If
                     End If
@@ -1069,7 +1073,7 @@ Namespace Tools
         ' The scrollbar shows only when the content is taller than the room below the toolbar and
         ' borders. When its visibility flips, the value returns to 0 so drawing restarts at the
         ' first item.
-        m_ScrollV.Visible = (m_Items.Count - SeparatorCount) * m_RowHeight + SeparatorCount * m_SeparatorSize > Me.Size.Height - vOffset
+        m_ScrollV.Visible = (m_Items.Count - SeparatorCount) * m_RowHeight + SeparatorCount * (m_SeparatorSize + 2) > Me.Size.Height - vOffset
         If socv <> m_ScrollV.Visible Then m_ScrollV.Value = 0
         If m_ScrollV.Visible = True Then
             ' Max is the item count minus the rows that fit, minus one more when any separator
