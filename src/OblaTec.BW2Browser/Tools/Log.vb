@@ -215,13 +215,13 @@ Public Class Log
                 sw.Write(li.ColumnName & separator)
                 sw.Write(li.Value & separator)
             Case LogType.Failure
-                sw.Write("failure" & separator)
+                sw.Write("failure" & separator & separator & separator)
             Case Log.LogType.Information
                 sw.Write("information" & separator)
                 sw.Write(li.ColumnName & separator)
                 sw.Write(li.Value & separator)
             Case Log.LogType.InternalFailure
-                sw.Write("internalfailure" & separator)
+                sw.Write("internalfailure" & separator & separator & separator)
         End Select
 
         sw.WriteLine(li.Message)
