@@ -105,7 +105,6 @@ Class MenuForm
         Refresh()
         Dim Gfx As Graphics = CreateGraphics()
         Try
-            Gfx = CreateGraphics()
             MyBase_Paint(Me, New PaintEventArgs(Gfx, ClientRectangle))
         Finally
             Gfx.Dispose()
