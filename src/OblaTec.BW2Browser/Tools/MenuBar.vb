@@ -116,6 +116,7 @@ Namespace Tools
             If Item IsNot Nothing Then
                 'add eventhandlers
                 AddHandler Item.OnClick, AddressOf Me.ItemOnClickHandler
+                AddHandler Item.OnAdditionalButtonClicked, AddressOf Me.ItemOnAdditionalButtonClickedHandler
                 AddHandler Item.OnRemove, AddressOf Me.ItemOnRemoveHandler 'when it contains another menubar this could get messy
                 AddHandler Item.OnMenuItemAutoComplete, AddressOf Me.ItemOnAutoCompleteHandler
             End If
@@ -145,6 +146,7 @@ Namespace Tools
             If Item IsNot Nothing Then
                 'add eventhandlers
                 AddHandler Item.OnClick, AddressOf Me.ItemOnClickHandler
+                AddHandler Item.OnAdditionalButtonClicked, AddressOf Me.ItemOnAdditionalButtonClickedHandler
                 AddHandler Item.OnRemove, AddressOf Me.ItemOnRemoveHandler 'when it contains another menubar this could get messy
                 AddHandler Item.OnMenuItemAutoComplete, AddressOf Me.ItemOnAutoCompleteHandler
             End If
@@ -166,6 +168,7 @@ Namespace Tools
                 If m_Item IsNot Nothing Then
                     'add eventhandlers
                     AddHandler m_Item.OnClick, AddressOf Me.ItemOnClickHandler
+                    AddHandler m_Item.OnAdditionalButtonClicked, AddressOf Me.ItemOnAdditionalButtonClickedHandler
                     AddHandler m_Item.OnRemove, AddressOf Me.ItemOnRemoveHandler 'when it contains another menubar this could get messy
                     AddHandler m_Item.OnMenuItemAutoComplete, AddressOf Me.ItemOnAutoCompleteHandler
                 End If
