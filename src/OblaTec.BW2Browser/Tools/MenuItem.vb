@@ -896,8 +896,8 @@ Public Class MenuItem
         ' separator cleanup shows nothing.
         Application.m_Menu.Hide()
         ' A bar assigned to the item takes precedence over building one from its children.
-        If Item.Menus.m_Layouts.ContainsKey(Item.Key) Then
-            Dim b As MenuBar = CType(Item.Menus.m_Layouts(Item.Key), MenuBar)
+        If Item.Menus.m_Layouts.ContainsKey(Item.FullKey) Then
+            Dim b As MenuBar = CType(Item.Menus.m_Layouts(Item.FullKey), MenuBar)
             b.CleanUpSeparators()
             If b.Count > 0 Then
                 Application.m_Menu.Show(b, Position)
