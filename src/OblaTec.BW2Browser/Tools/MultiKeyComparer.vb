@@ -52,6 +52,13 @@ Namespace Tools
 			If x Is y Then Return True
 			If x Is Nothing OrElse y Is Nothing Then Return False
 			If x.Equals(y) Then Return True
+			Dim a() As Object = TryCast(x, Object())
+			Dim b() As Object = TryCast(y, Object())
+			If a Is Nothing OrElse b Is Nothing OrElse a.Length <> b.Length Then Return False
+			For i As Integer = 0 To a.GetUpperBound(0)
+				If Not Object.Equals(a(i), b(i)) Then Return False
+			Next
+			Return True
 		End Function
 
 		Public Function GetHashCode1(ByVal obj As Object) As Integer Implements System.Collections.IEqualityComparer.GetHashCode
