@@ -132,14 +132,13 @@ Namespace Tools
 
             m_Nodes(NewIndex).ParentNode = ParentIndex
 
-            ' On a sorted parent, ChildCount is raised here and again inside
-            ' InsertBefore/InsertAfter.
-            m_Nodes(ParentIndex).ChildCount += 1
+            ' On a sorted parent, ChildCount is raised inside InsertSorted.
             ' A sorted parent places the child by SortKey. Otherwise the child is appended at the
             ' end of the sibling chain.
             If m_Nodes(ParentIndex).Sorted Then
                 InsertSorted(ParentIndex, NewIndex)
             Else
+                m_Nodes(ParentIndex).ChildCount += 1
                 If m_Nodes(ParentIndex).FirstChild = 0 Then
                     m_Nodes(ParentIndex).FirstChild = NewIndex
                     m_Nodes(ParentIndex).LastChild = NewIndex
@@ -160,6 +159,7 @@ Namespace Tools
         Private Sub InsertSorted(ByVal ParentIndex As Integer, ByVal Index As Integer)
 
             If m_Nodes(ParentIndex).FirstChild = 0 Then
+                m_Nodes(ParentIndex).ChildCount += 1
                 m_Nodes(ParentIndex).FirstSortIndex = Index
                 m_Nodes(ParentIndex).FirstChild = Index
                 m_Nodes(ParentIndex).LastChild = Index
@@ -178,7 +178,7 @@ Namespace Tools
                             If m_Nodes(ParentIndex).SortDesc Then
                                 InsertBefore(Index, ParentIndex, CEntry)
                             Else
-                                InsertAfter(Index, ParentIndex, CEntry)
+                                InsertAfter(Index, ParentIndex, If(m_Nodes(CEntry).LastEqual > 0, m_Nodes(CEntry).LastEqual, CEntry))
                             End If
                             i = 0
                         Else
@@ -190,7 +190,7 @@ Namespace Tools
                             m_Nodes(CEntry).Smaller = Index
                             m_Nodes(Index).SortParent = CEntry
                             If m_Nodes(ParentIndex).SortDesc Then
-                                InsertAfter(Index, ParentIndex, CEntry)
+                                InsertAfter(Index, ParentIndex, If(m_Nodes(CEntry).LastEqual > 0, m_Nodes(CEntry).LastEqual, CEntry))
                             Else
                                 InsertBefore(Index, ParentIndex, CEntry)
                             End If
@@ -215,6 +215,30 @@ Namespace Tools
 
         End Sub
 
+        ''' <summary>
+        ''' Relinks the children of a sorted parent into a fresh search tree, keeping their order.
+        ''' </summary>
+        Private Sub RebuildSortTree(ByVal ParentIndex As Integer)
+            Dim d As New List(Of Integer)
+            Dim i As Integer = m_Nodes(ParentIndex).FirstChild
+            Do While i > 0
+                d.Add(i)
+                i = m_Nodes(i).NextNode
+            Loop
+            m_Nodes(ParentIndex).FirstChild = 0
+            m_Nodes(ParentIndex).LastChild = 0
+            m_Nodes(ParentIndex).ChildCount = 0
+            m_Nodes(ParentIndex).FirstSortIndex = 0
+            For Each c As Integer In d
+                m_Nodes(c).NextNode = 0
+                m_Nodes(c).Smaller = 0
+                m_Nodes(c).Bigger = 0
+                m_Nodes(c).SortParent = 0
+                m_Nodes(c).LastEqual = 0
+                InsertSorted(ParentIndex, c)
+            Next
+        End Sub
+
         Public Sub SetSorted(ByVal Index As Integer, ByVal NewValue As Boolean)
             ' Sorting can only change while the node has no children, because existing children
             ' would not match the search tree.
@@ -230,11 +254,11 @@ Namespace Tools
 
         ''' <summary>
         ''' Reverses the existing sibling chain in place, so A→B→C becomes C→B→A. The reversal
-        ''' happens whenever children exist, whatever NewValue is.
+        ''' happens only when children exist and NewValue differs from the current value.
         ''' </summary>
         Public Sub SetSortedDesc(ByVal Index As Integer, ByVal NewValue As Boolean)
             Dim NIndex As Integer
-            If m_Nodes(Index).FirstChild > 0 Then
+            If m_Nodes(Index).FirstChild > 0 AndAlso m_Nodes(Index).SortDesc <> NewValue Then
                 Dim d(m_Nodes(Index).ChildCount - 1) As Integer
                 Dim i As Integer
 
@@ -295,6 +319,10 @@ Namespace Tools
 
             If m_Nodes(m_Keys(Parent)).Sorted Then
                 Throw New ArgumentException("couldn't add after if sorted !")
+            End If
+
+            If Before AndAlso m_Nodes(m_Keys(RefNode)).ParentNode <> m_Keys(Parent) Then
+                Throw New ArgumentException("the Reference isn't a child of the Parent !")
             End If
 
             NewIndex = AddNode()
@@ -358,6 +386,7 @@ Namespace Tools
             End If
 
             m_Nodes(p).ChildCount -= 1
+            If m_Nodes(p).Sorted Then RebuildSortTree(p)
 
             m_Keys.Remove(m_Nodes(Index).Key)
 
@@ -400,8 +429,8 @@ Namespace Tools
             RemoveChildren(l)
             ' The node itself stays; only its children are removed.
             m_Nodes(l).ChildCount = 0
-            m_Nodes(l).FirstChild = -1
-            m_Nodes(l).LastChild = -1
+            m_Nodes(l).FirstChild = 0
+            m_Nodes(l).LastChild = 0
 
             For i = 0 To m_NodeCount
                 If m_Nodes(i).Level > j AndAlso m_Nodes(i).ParentNode >= -1 Then
