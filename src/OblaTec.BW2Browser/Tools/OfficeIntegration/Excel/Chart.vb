@@ -191,15 +191,18 @@ Namespace Tools.OfficeIntegration.Excel
         Public Function GetSerie(ByVal Sheet As Workbook.Sheet, ByVal Name As String, ByVal SwitchAxis As Boolean, ByVal XCount As Integer) As Serie
             Dim XLRange As Object = Sheet.InnerSheet.usedrange
             Dim XLCell As Object = XLRange.Find(Name)
+            Dim FirstAddress As String = If(XLCell Is Nothing, Nothing, CStr(XLCell.Address))
             If SwitchAxis Then
                 ' Each further Find starts after the previous hit, so matches beyond the first
                 ' XCount columns (or rows, when not switched) are passed over.
                 Do Until XLCell Is Nothing OrElse XLCell.Column <= XCount
                     XLCell = XLRange.Find(Name, XLCell)
+                    If XLCell IsNot Nothing AndAlso CStr(XLCell.Address) = FirstAddress Then XLCell = Nothing
                 Loop
             Else
                 Do Until XLCell Is Nothing OrElse XLCell.Row <= XCount
                     XLCell = XLRange.Find(Name, XLCell)
+                    If XLCell IsNot Nothing AndAlso CStr(XLCell.Address) = FirstAddress Then XLCell = Nothing
                 Loop
             End If
             If XLCell IsNot Nothing Then
@@ -215,15 +218,18 @@ Namespace Tools.OfficeIntegration.Excel
         Public Function GetSerie(ByVal Sheet As Workbook.Sheet, ByVal Name As String, ByVal SwitchAxis As Boolean, ByVal LegendCount As Integer, ByVal SerieIndex As Integer) As Serie
             Dim XLRange As Object = Sheet.InnerSheet.usedrange
             Dim XLCell As Object = XLRange.Find(Name)
+            Dim FirstAddress As String = If(XLCell Is Nothing, Nothing, CStr(XLCell.Address))
             If SwitchAxis Then
                 Do Until XLCell Is Nothing OrElse XLCell.Row <= LegendCount AndAlso XLCell.Column >= SerieIndex
                     XLCell = XLRange.Find(Name, XLCell)
+                    If XLCell IsNot Nothing AndAlso CStr(XLCell.Address) = FirstAddress Then XLCell = Nothing
                 Loop
             Else
                 ' AndAlso binds tighter than OrElse, so the search stops at no match or at a cell
                 ' meeting both the LegendCount and SerieIndex limits.
                 Do Until XLCell Is Nothing OrElse XLCell.Column <= LegendCount AndAlso XLCell.Row >= SerieIndex
                     XLCell = XLRange.Find(Name, XLCell)
+                    If XLCell IsNot Nothing AndAlso CStr(XLCell.Address) = FirstAddress Then XLCell = Nothing
                 Loop
             End If
             If XLCell IsNot Nothing Then
