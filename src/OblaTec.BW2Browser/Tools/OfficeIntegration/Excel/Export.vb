@@ -60,7 +60,7 @@ Namespace Tools.OfficeIntegration.Excel
 			End If
 			CloseExcel()
 			m_BItem.Portal.Trace.Log(Msg, Me)
-			m_BItem.ExecuteAsInteractive(Of IInteractive)(Sub(i As IInteractive) Throw New BW2Exception(Ex.Message, Ex), Me)
+			m_BItem.ExecuteAsInteractive(Of IInteractive)(Sub(i As IInteractive) Throw New BW2Exception(Msg, Ex), Me)
 		End Sub
 
 		''' <summary>
