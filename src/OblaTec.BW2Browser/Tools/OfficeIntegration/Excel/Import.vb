@@ -455,7 +455,7 @@ Public Class Import
 
         Catch Ex As Exception
             m_Log.LogExcelFailure(ItemCode, ColumnName, Value, Ex.Message)
-            Return Value
+            Return 0
         End Try
 
         ' Unlike GetListID, an empty list cell is logged as a failure before returning 0.
