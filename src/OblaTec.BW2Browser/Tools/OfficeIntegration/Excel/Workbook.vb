@@ -478,7 +478,12 @@ Namespace Tools.OfficeIntegration.Excel
 			End Function
 			Private Function GetFirst(SearchTag As String) As Range
 				m_FoundRanges.Clear()
-				Return Find(SearchTag)
+				Dim First As Range = Find(SearchTag)
+				If (First IsNot Nothing) Then
+					Dim Address As String = First.InnerRange.address
+					m_FoundRanges.Add(Address, Address)
+				End If
+				Return First
 			End Function
 			''' <summary>
 			''' Returns True only for a new match. It stops when no match is left or when FindNext,
