@@ -31,9 +31,9 @@ Namespace Tools.OfficeIntegration.Word
           FileTools.AssertPathExists(PSFileName, True)
 
           ' Background False makes Word finish writing the PostScript file before the distiller
-          ' reads it. The file name argument sends the output to PSFileName instead of the
-          ' printer.
-          m_Doc.PrintOut(False, , , PSFileName, , , 0, , , , , , , , , , , )
+          ' reads it. The file name and print-to-file arguments send the output to PSFileName
+          ' instead of the printer.
+          m_Doc.PrintOut(False, , , PSFileName, , , 0, , , , True, , , , , , , )
           PD.FileToPDF(PSFileName, OutputFileName, "Print")
 
           ' A temp file that cannot be deleted must not fail an export that already succeeded.
@@ -197,7 +197,7 @@ Namespace Tools.OfficeIntegration.Word
         End If
 
         ' Removes the "+AdditionalText" suffix recorded for this tag.
-        Tag = Replace(Tag, "+" & TagInfo.AdditionalText, "")
+        If Not String.IsNullOrEmpty(TagInfo.AdditionalText) Then Tag = If(Replace(Tag, "+" & TagInfo.AdditionalText, ""), "")
 
         Return Tag.Trim
       End If
