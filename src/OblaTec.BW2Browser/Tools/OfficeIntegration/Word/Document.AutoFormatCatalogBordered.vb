@@ -113,7 +113,7 @@ Partial Public Class Document
             With WTB.Rows.Item(1).Range
                 .ParagraphFormat.SpaceBefore = 2
                 For j As Integer = 1 To .Columns.Count
-                    .Columns.Item(j).Select()
+                    WTB.Cell(1, j).Select()
                     With m_WordDoc.application.Selection
                         ' Only columns found numeric get centred headings. Text and empty columns
                         ' stay left.
