@@ -41,7 +41,12 @@ Namespace Tools.OfficeIntegration.Word
         End Sub
         Public Sub New(ByVal Portal As Portal, ByVal File As String, ByVal Access As AccessMethod)
             Init(Portal)
-            NewInnerCreateOrOpen(File, Access)
+            Try
+                NewInnerCreateOrOpen(File, Access)
+            Catch
+                m_App.Dispose()
+                Throw
+            End Try
         End Sub
 
         Private Sub NewInnerTemplate(ByVal Template As String)
@@ -72,9 +77,11 @@ Namespace Tools.OfficeIntegration.Word
 
             ' Opens and closes the file only so that IO raises its exception when the path cannot
             ' be read, before Word is asked to open it.
-            Using f As IO.FileStream = IO.File.OpenRead(File)
-                f.Close()
-            End Using
+            If Access = AccessMethod.Open OrElse IO.File.Exists(File) Then
+                Using f As IO.FileStream = IO.File.OpenRead(File)
+                    f.Close()
+                End Using
+            End If
             Select Case Access
                 Case AccessMethod.Open
                     m_Doc = m_App.InnerApplication.Documents.Open(File)
@@ -118,6 +125,7 @@ Namespace Tools.OfficeIntegration.Word
         Public Sub Close(Optional ByVal SaveChanges As Boolean = False)
             ' Every step still runs if an earlier one fails, so the document and application are
             ' released even when saving or closing throws.
+            Dim SaveError As Exception = Nothing
             On Error Resume Next
             Document.Settings.Restore(m_Doc, m_Settings) 're enable it to close the instance of word
             If Not m_Tables Is Nothing Then m_Tables.Dispose()
@@ -127,7 +135,9 @@ Namespace Tools.OfficeIntegration.Word
                 ' Created documents are always written to their path, whatever SaveChanges says;
                 ' SaveChanges only decides what Word does with unsaved edits afterwards.
                 If m_CreatedFileName <> "" Then
+                    Err.Clear()
                     SaveAs(m_CreatedFileName)
+                    If Err.Number <> 0 Then SaveError = Err.GetException()
                 End If
                 m_Doc.Close(SaveChanges)
             End If
@@ -139,6 +149,10 @@ Namespace Tools.OfficeIntegration.Word
             ' an external Application leave it running.
             If Not m_App Is Nothing AndAlso m_ExternalApplication = False Then m_App.Dispose()
             Release()
+            If SaveError IsNot Nothing Then
+                On Error GoTo 0
+                Throw SaveError
+            End If
         End Sub
         Public Sub Release()
             On Error Resume Next
@@ -188,9 +202,9 @@ Namespace Tools.OfficeIntegration.Word
             ps.RightMargin = m_Doc.Application.CentimetersToPoints(Right)
             ps.HeaderDistance = 0
             ps.FooterDistance = 0
-            ' The page size is always 21 x 30 cm, whatever the orientation.
-            ps.PageHeight = m_Doc.Application.CentimetersToPoints(30)
-            ps.PageWidth = m_Doc.Application.CentimetersToPoints(21)
+            ' The page size is always 21 x 30 cm, with height and width swapped for landscape.
+            ps.PageHeight = m_Doc.Application.CentimetersToPoints(If(IsLandscape, 21, 30))
+            ps.PageWidth = m_Doc.Application.CentimetersToPoints(If(IsLandscape, 30, 21))
         End Sub
         Public Sub SetPageSetup(ByVal Left As Single, ByVal Right As Single, ByVal Top As Single, ByVal Bottom As Single, Optional ByVal IsLandscape As Boolean = False, Optional ByVal ForSection As Integer = 0)
             Try
