@@ -128,25 +128,24 @@ Public Class Range
                     If Shape.Type = 17 Then
                         With Shape.TextFrame.TextRange
                             Dim Text As String = .Text
-                            ' This presence check ignores case, but IndexOf below is
-                            ' case-sensitive.
+                            ' This presence check and the searches below all ignore case.
                             If InStr(Text, FindText, CompareMethod.Text) > 0 Then
                                 Dim mRange As Object = .Duplicate
                                 Dim searchstrlength As Integer = FindText.Length
-                                Dim startPos As Integer = 0
-                                Dim pos As Integer = Text.IndexOf(FindText, startPos + searchstrlength)
+                                Dim startPos As Integer = InStr(Text, FindText, CompareMethod.Text) - 1
+                                Dim pos As Integer = InStr(startPos + searchstrlength + 1, Text, FindText, CompareMethod.Text) - 1
                                 If pos > 0 Then
                                     While (startPos >= 0)
                                         Dim mNewRange As Object = mRange.Duplicate
-                                        mNewRange.SetRange(startPos, startPos + searchstrlength)
+                                        mNewRange.SetRange(mRange.Start + startPos, mRange.Start + startPos + searchstrlength)
                                         FoundItems.Add(mNewRange)
                                         startPos = pos
                                         If Not startPos = -1 Then
-                                            pos = Text.IndexOf(FindText, startPos + searchstrlength)
+                                            pos = InStr(startPos + searchstrlength + 1, Text, FindText, CompareMethod.Text) - 1
                                         End If
                                     End While
                                 Else
-                                    mRange.SetRange(mRange.Start, mRange.Start + searchstrlength)
+                                    mRange.SetRange(mRange.Start + startPos, mRange.Start + startPos + searchstrlength)
                                     FoundItems.Add(mRange)
                                 End If
                             End If
@@ -317,6 +316,7 @@ Public Class Range
         TempRTF.SelectAll()
         TempRTF.Copy()
         Paste(m_Range)
+        TempRTF.Dispose()
     End Sub
     Public Property Text() As String
         Get
