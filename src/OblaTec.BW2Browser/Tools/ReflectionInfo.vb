@@ -71,6 +71,9 @@ Public Class ReflectionInfo
 
             End If
 
+        Catch ex As TargetInvocationException When TypeOf ex.InnerException Is BusinessObjects.BW2CancelledException
+            If Not ex.InnerException.InnerException Is Nothing Then Throw ex.InnerException.InnerException
+            'Do nothing to not let other userdefined events continue executing (ReflectioInfo.AbortInvokeChain)
         Catch ex As BusinessObjects.BW2CancelledException
             If Not ex.InnerException Is Nothing Then Throw ex.InnerException
             'Do nothing to not let other userdefined events continue executing (ReflectioInfo.AbortInvokeChain)
