@@ -40,7 +40,7 @@ Public Class StringFunctions
     ' call slower.
     If m_GuidRegExp Is Nothing Then
       m_GuidRegExp = New Regex(
-        "^[a-z0-9]{8}(-[a-z0-9]{4}){3}-[a-z0-9]{12}$",
+        "^[a-f0-9]{8}(-[a-f0-9]{4}){3}-[a-f0-9]{12}$",
         RegexOptions.IgnoreCase Or RegexOptions.Compiled
         )
     End If
