@@ -108,6 +108,17 @@ Namespace Tools
 
         End Function
 
+        Public Overrides Function GetHashCode() As Integer
+
+            Dim hash As Integer = Color.GetHashCode() Xor TextAlign.GetHashCode()
+            If Not m_font Is Nothing Then
+                hash = hash Xor m_font.Name.GetHashCode() Xor m_font.Size.GetHashCode() Xor _
+                    (m_font.Style And (FontStyle.Bold Or FontStyle.Italic Or FontStyle.Underline)).GetHashCode()
+            End If
+            Return hash
+
+        End Function
+
 #End Region
 
 #Region "Operators Overload"
