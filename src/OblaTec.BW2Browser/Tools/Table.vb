@@ -37,9 +37,12 @@ Partial Public Class Table
     Public Sub Load(ByVal Filename As String)
         Dim fs As New System.IO.FileStream(Filename, System.IO.FileMode.Open, IO.FileAccess.Read)
         Dim br As New System.IO.BinaryReader(fs)
-        Me.m_T.CreateFromBinaryReader(br, False)
-        br.Close()
-        fs.Close()
+        Try
+            Me.m_T.CreateFromBinaryReader(br, False)
+        Finally
+            br.Close()
+            fs.Close()
+        End Try
         ' The column name lookup is rebuilt from the loaded structure; without this, name-based
         ' access would not see the loaded columns.
         AddCols()
@@ -622,7 +625,7 @@ Partial Public Class Table
                             Next
                         End If
                         If Me.m_RaiseValueChanged Then
-                            RaiseEvent Changed(RowIndex, ColIndex)
+                            RaiseEvent Changed(RowIndex, ci2)
                         End If
                     End With
 
