@@ -194,9 +194,9 @@ Namespace Tools
         End Sub
         Private Shared Function GetWBS(ByVal table As Table, ByVal ParentIDColIndex As Int32, ByVal ht As Hashtable, ByVal LevelOrders() As LevelOrder, ByVal ix As Int32) As String
             Dim ParentID As Int64 = table.GetValue(ix, ParentIDColIndex)
-            ' The parent chain stops at parent 0 or at a parent ID not in the table, matching the
-            ' roots chosen when the tree was built.
-            If ParentID = 0 OrElse ht.ContainsKey(ParentID) = False Then Return LevelOrders(ix).SubOrder
+            ' The parent chain stops at parent 0, at the row itself or at a parent ID not in the
+            ' table, matching the roots chosen when the tree was built.
+            If ParentID = 0 OrElse ht.ContainsKey(ParentID) = False OrElse CInt(ht(ParentID)) = ix Then Return LevelOrders(ix).SubOrder
             Dim ParentRow As Integer = ht(ParentID)
 
             ' The code is built from the root down by recursing to the parent first. Example: root
@@ -282,9 +282,9 @@ Namespace Tools
                     Dim ix As Integer = fromPart.IndexOf("("c)
                     If ix > -1 Then
                         FromText = fromPart.Substring(0, ix)
-                        Dim ix2 As Integer = FromText.LastIndexOf(")"c)
+                        Dim ix2 As Integer = FindClosingBracketEx(fromPart, ix + 1)
                         If ix2 > -1 Then
-                            FromText &= fromPart.Substring(ix2 - 1)
+                            FromText &= fromPart.Substring(ix2 + 1)
                         End If
                     End If
 
@@ -374,7 +374,7 @@ Namespace Tools
                     Dim offs As Integer = 0
                     Dim idx As Integer = 0
                     Dim nbr As Integer = 0
-                    While Not Integer.TryParse(parts(idx), nbr)
+                    While Not Integer.TryParse(parts(idx).Trim("("c, ")"c), nbr)
                         offs += parts(idx).Length
                         idx += 1
                     End While
@@ -528,6 +528,8 @@ Namespace Tools
                         Do While start >= 0 AndAlso start + 1 < stm.Length AndAlso stm(start + 1) = "'"c
                             start = stm.IndexOf("'"c, start + 2)
                         Loop
+                        If start < 0 Then Return -1
+                        start += 1
                     Case Else
                         Dim ix2 As Int32 = stackString.IndexOf(stm(ix))
                         If ix2 < stackString.Length \ 2 Then
@@ -537,7 +539,7 @@ Namespace Tools
                             expectedStack(open) = br
                             open += 1
                         Else
-                            If expectedStack(open) = stm(ix) Then
+                            If open = 1 OrElse expectedStack(open - 1) = stm(ix) Then
                                 open -= 1
                             Else
                                 Return -1
