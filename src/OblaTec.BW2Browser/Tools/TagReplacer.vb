@@ -369,10 +369,15 @@ Public Class TagReplacer
                 Dim BItemsR() As BusinessObjects.BusinessItem = m_BItem.Portal.OpenItems(Items, Types, BusinessObjects.BusinessItem.OpenStyle.Normal, Nothing, Nothing)
                 For I As Integer = 0 To BItemsR.GetUpperBound(0)
                     Dim R As BusinessObjects.BusinessItem = BItemsR(I)
-                    m_Items.Add(CType(NameHT(R.ID), String), R)
+                    Dim RName As String = CType(NameHT(R.ID), String)
+                    If m_Items.ContainsKey(RName) Then
+                        R.Close()
+                    Else
+                        m_Items.Add(RName, R)
+                    End If
                 Next
-            Catch
-
+            Catch ex As Exception
+                m_BItem.Application.Portal.Trace.BW2Trace(ex, Me)
             Finally
                 If ErrorText <> "" Then
                     m_BItem.Application.Portal.Trace.BW2Trace(New Exception("Could not open items: " & ErrorText), Me)
@@ -414,6 +419,9 @@ Public Class TagReplacer
             Res = BItem.ReplaceSQL("[{" & Els(0) & "}]", False, Nothing, False)
             If IsNumeric(Res) Then
                 For I As Integer = 1 To Els.GetUpperBound(0)
+                    If Not IsNumeric(Res) Then
+                        Exit For
+                    End If
                     Res = BItem.Portal.Cache.GetItemText(CLng(Res), "[{" & Els(I) & "}]")
                 Next
             End If
