@@ -84,7 +84,6 @@ Public Class Trace
                 Catch ex As Exception
                     result += "  (" & component.GetType.Name & ", " & ex.Message & ")"
                 End Try
-                result += "  (" & component.GetType.Name & ")"
             Else
                 result += "  (" & component.ToString & ")"
             End If
