@@ -310,7 +310,7 @@ Namespace Tools
           Case BW2Global.DataTypeEnum.tString
             ' Option Compare Text makes this comparison case-insensitive, so GUIDs that differ
             ' only in case count as a repeat of the row above.
-            isColumnCopy = (i >= 1 AndAlso Strings(i) = Strings(i - 1))
+            isColumnCopy = (i > m_FromRowIndex AndAlso Strings(i) = Strings(i - 1))
             If Not isColumnCopy Then
               ID = Column.Portal.ConfigurationInfo.GetIDFromGUID(Strings(i))
             End If
@@ -610,7 +610,7 @@ Namespace Tools
                   Case "Long"
                     Text = Column.Portal.m_Cache.GetItemText(cacheItem, BOInfo, BOInfo.m_CacheDefaultFormatLong)
                   Case "DropDown"
-                    Text = Column.Portal.m_Cache.GetItemText(cacheItem, BOInfo, BOInfo.m_CacheDefaultFormatLong)
+                    Text = Column.Portal.m_Cache.GetItemText(cacheItem, BOInfo, BOInfo.CacheDefaultFormatDropDown)
                   Case "PictureName"
                     Text = GetPictureText(cacheItem, BOInfo)
                   Case Else
