@@ -70,15 +70,15 @@ Public Class XMLFile
 
   ''' <summary>
   ''' Nothing is created if an element of this name exists anywhere in the document. Each part of
-  ''' ParentPath ("a/b") is first ensured on its own, and since that call passes no path, missing
-  ''' parts are created under the root element.
+  ''' ParentPath ("a/b") is first ensured on its own, and a missing part is created under the parts
+  ''' before it, the first one under the root element.
   ''' </summary>
   Public Sub AssertElementExists(ByVal Name As String, Optional ByVal ParentPath As String = "")
     Dim ParentParts() As String
     If ParentPath <> "" Then
       ParentParts = Split(ParentPath, "/")
       For i As Integer = 0 To ParentParts.GetUpperBound(0)
-        AssertElementExists(ParentParts(i))
+        AssertElementExists(ParentParts(i), String.Join("/", ParentParts, 0, i))
       Next
     End If
     If m_ConfigDOM.GetElementsByTagName(Name).Item(0) Is Nothing Then
@@ -92,7 +92,7 @@ Public Class XMLFile
         ParentNode.AppendChild(m_ConfigDOM.CreateWhitespace(vbCr))
       Else
         For i As Integer = 0 To ParentParts.GetUpperBound(0)
-          ParentNode = DirectCast(ParentNode.GetElementsByTagName(ParentParts(i)).Item(0), XmlElement)
+          ParentNode = DirectCast(If(i = 0, m_ConfigDOM.GetElementsByTagName(ParentParts(i)), ParentNode.GetElementsByTagName(ParentParts(i))).Item(0), XmlElement)
           ' An empty parent first gets a line break and a tab, so its first child starts on a new
           ' line.
           If Not ParentNode.HasChildNodes Then
