@@ -242,6 +242,7 @@ Public Class ListItems
             Throw New Exception("Index out of Range !")
         End If
         m_Keys.Remove(m_Items(Index).Key)
+        If m_Items(Index) Is m_SelectedItem Then m_SelectedItem = Nothing
         RemoveHandler m_Items(Index).SelectedChanged, AddressOf SelectChangedHandler
         ' Each item moved down has its key re-registered under its new index.
         For i As Integer = Index + 1 To m_Count - 1
@@ -251,6 +252,7 @@ Public Class ListItems
                 m_Keys.Add(.Key, i - 1)
             End With
         Next
+        m_Items(m_Count - 1) = Nothing
         m_Count -= 1
         RaiseEvent CountChange()
     End Sub
@@ -613,7 +615,7 @@ Public Class ListItems
         Next
         m_SelectedItem = Nothing
         If m_Type = ListItemsType.ButtonSelect Then
-            If m_Items.Length > 0 Then
+            If m_Count > 0 Then
                 m_SelectedItem = m_Items(0)
                 m_Items(0).m_Selected = True
             Else
