@@ -14,9 +14,10 @@ Public Class TranslationCache
     Public ReadOnly Property CaptionNumbers() As Integer()
         Get
             Dim sCaptionNumbers As String = m_Portal.RegistryEntry("021a7ccc-3dd6-452a-b9b6-85503fc8c814")
+            If sCaptionNumbers Is Nothing Then sCaptionNumbers = ""
             ' Parsed again only when the registry text changes; otherwise the last result is
             ' returned.
-            If Not m_CaptionNoStr = sCaptionNumbers Then
+            If m_CaptionNo.Length = 0 OrElse Not m_CaptionNoStr = sCaptionNumbers Then
                 ' Entries may be separated by line breaks, commas or semicolons, and spaces
                 ' are dropped. For example, "3, 12;x;5" gives {3, 5} with a caption count of
                 ' 10.
@@ -373,7 +374,7 @@ Public Class TranslationCache
                 End If
             End If
             If Not Loaded Then SetTempCurrentCaption(i)
-            TCI.m_SolutionGuid = BusinessSolutionGUID
+            Me.m_Items(i).m_SolutionGuid = BusinessSolutionGUID
             ' Raised for every add, including each item read by Load.
             m_Portal.RaiseTranslationChanged(m_Items(i).ID, m_Items(i).Field)
         End If
@@ -558,11 +559,12 @@ Public Class TranslationCache
         While enumhs.MoveNext
             de = DirectCast(enumhs.Current, DictionaryEntry)
             sol = DirectCast(de.Value, SolutionTranslationCache)
-            ' The field's key or suffix entry is removed from the tables of every solution.
+            ' The field's key or suffix entry is removed from the tables of every solution
+            ' where it points to this item.
             If sFld.StartsWith("*") Then
-                sol.m_HTLike.Remove(sFld.Substring(1))
+                If CInt(sol.m_HTLike.Item(sFld.Substring(1))) = i Then sol.m_HTLike.Remove(sFld.Substring(1))
             Else
-                sol.m_HTKey.Remove(sFld)
+                If CInt(sol.m_HTKey.Item(sFld)) = i Then sol.m_HTKey.Remove(sFld)
             End If
         End While
         ' The slot is emptied but not reused. m_Count keeps counting past it, so the indexes
