@@ -26,6 +26,7 @@ Public Class TreeStructure
         Dim tbl As Tools.Table
 
         Dim sql As String
+        Dim shifted As Boolean = False
         Try
             sql = "SELECT TreeStructureNode_Level " & _
                            "FROM tbw2TreeStructuresNodes " & _
@@ -35,6 +36,7 @@ Public Class TreeStructure
             Try
                 tbl = Me.GetTable(sql)
             Catch
+                Throw
             End Try
 
             Dim level As Integer
@@ -56,6 +58,7 @@ Public Class TreeStructure
 
             ' The shift is committed by its own script before the new node is created.
             Dbs.Execute()
+            shifted = True
 
             bi = Me.CreateItem("39a03d7a-7de3-407b-8651-3876b2e6e771", False)
             bi.Properties.Item("TreeStructureNode_TreeStructure_ID").Value = Me.ID
@@ -75,6 +78,20 @@ Public Class TreeStructure
                 bi.Close()
             Catch
             End Try
+
+            If shifted Then
+                Try
+                    Dim rdbs As OblaTec.BW2Browser.Database.DBScript = Portal.CreateDBScript
+                    rdbs.AddBeginTransaction()
+                    rdbs.AddSQL("UPDATE tbw2TreeStructuresNodes " & _
+                                "SET TreeStructureNode_Order = TreeStructureNode_Order - 1 " & _
+                                "WHERE TreeStructureNode_TreeStructure_ID = @1 " & _
+                                  "AND TreeStructureNode_Order > @2", Me.ID, Previous + 1)
+                    rdbs.AddCommitAllTransactionsOnExecute()
+                    rdbs.Execute()
+                Catch
+                End Try
+            End If
 
             Throw New Exception("unable to insert: " & ex.Message)
         End Try
