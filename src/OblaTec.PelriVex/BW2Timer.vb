@@ -113,6 +113,7 @@ Public Class BW2Timer
                     If m_thread Is Nothing Then
                         m_thread = New Thread(New ThreadStart(AddressOf Run))
                         m_thread.Name = "Timer-Thread: " & Name
+                        m_thread.IsBackground = True
                         m_thread.Start()
                     Else
                         Monitor.Pulse(Me)
