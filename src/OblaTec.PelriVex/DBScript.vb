@@ -133,7 +133,7 @@ Public Class DBScript
 				While Char.IsWhiteSpace(tstm(ixS))
 					ixS += 1
 				End While
-				Dim ixE As Int32 = tstm.IndexOf(" ", ixS)
+				Dim ixE As Int32 = tstm.IndexOfAny(m_whitespaceChars, ixS)
 				Return "DELETE FROM " & stm.Substring(ixS, ixE - ixS) & " WITH (ROWLOCK) " & stm.Substring(ixE + 1)
 			End If
 		Catch
@@ -557,6 +557,7 @@ Public Class DBScript
 		Dim i As Int32 = currentStm.IndexOf(forStr)
 		If i >= 0 Then
 			Do While i >= 0
+				converted = False
 				Dim replace As String = ""
 				Dim errorMessage As String = "matching }]"
 				Dim j As Int32 = currentStm.IndexOf("}]", i)
@@ -619,6 +620,9 @@ Public Class DBScript
 									Dim pre As String = SubstituteProperties(currentStm.Substring(0, i))
 									Dim post As String = SubstituteProperties(currentStm.Substring(j + 2))
 									currentStm = pre & "0" & post
+									converted = True
+								ElseIf defaultS <> "" Then
+									currentStm = SubstituteProperties(currentStm.Substring(0, i)) & defaultS & SubstituteProperties(currentStm.Substring(j + 2))
 									converted = True
 								Else
 									selblocked = True
@@ -704,8 +708,11 @@ Public Class DBScript
 					Dim astriskIndex As Int32 = ss.IndexOf("*")
 					Dim astrisk As Boolean = (astriskIndex >= 0 AndAlso astriskIndex < ix)
 
-					GetTableInternal(rdr, arg1)
-					currentStorageGroup.CloseDataReader()
+					Try
+						GetTableInternal(rdr, arg1)
+					Finally
+						currentStorageGroup.CloseDataReader()
+					End Try
 
 					For ig As Int32 = 0 To generatedColumns.Count - 1
 						Dim p As String() = generatedColumns(ig)
@@ -1284,6 +1291,7 @@ Public Class DBScript
 			End While
 			If i1 < cols.Length Then
 				Dim col As String = System.Text.RegularExpressions.Regex.Replace(cols.Substring(i1), "^\s*(\S*)\s*=\s*(.*)?\s*$", "$2 AS $1", RegexOptions.Singleline)
+				col = ValidateExpressionCache(col)
 				v.Append(Trim(col))
 			End If
 			v.Append(" ")
@@ -1768,9 +1776,7 @@ Public Class DBScript
 						End If
 					End If
 				ElseIf arg0 = "PROC" Then
-					If conditionTrue Then
-						ScriptCmd_Proc(arg0, msgIn, msgOut, currentCmd, delayedStms, delayedSelects)
-					End If
+					ScriptCmd_Proc(arg0, msgIn, msgOut, currentCmd, delayedStms, delayedSelects)
 				End If
 
 				nstms -= 1
