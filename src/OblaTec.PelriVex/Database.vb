@@ -66,7 +66,7 @@ Friend Class Database
         If TypeOf (data) Is Double Then Return DbType.Double
         If TypeOf (data) Is Short Then Return DbType.Int16
         If TypeOf (data) Is Boolean Then Return DbType.Boolean
-        If TypeOf (data) Is Date Then Return DbType.Date
+        If TypeOf (data) Is Date AndAlso CDate(data).TimeOfDay = TimeSpan.Zero Then Return DbType.Date
         If TypeOf (data) Is DateTime Then Return DbType.DateTime
         If TypeOf (data) Is Byte() Then Return DbType.Binary
 
