@@ -1251,8 +1251,10 @@ Public Class IOHandler
                     log("Timed-out server event poll ignored")
                 End If
                 m_isAwaitingServerEvents = False
-                sess.AwaitingEvents = False
-                sess.m_CurrentServerEventHandler = Nothing
+                If sess.m_CurrentServerEventHandler Is Me Then
+                    sess.AwaitingEvents = False
+                    sess.m_CurrentServerEventHandler = Nothing
+                End If
             End SyncLock
         End Try
     End Sub
@@ -1309,6 +1311,7 @@ Public Class IOHandler
             rng.GetBytes(randomBytes)
             Dim base64 As String = Convert.ToBase64String(randomBytes)
             Dim sg As StorageGroup = App("portals." & portalGuid).Create(True)
+            Try
             Dim sql = String.Format("SELECT User_ID FROM tbw2Users WHERE User_Code = '{0}' AND User_Active=1", Replace(userNumber, "'", "''"))
             Dim userId As Long = CLng(App.Portal(portalGuid).DbReadScalar(sql))
 
@@ -1318,6 +1321,9 @@ Public Class IOHandler
                 StorageRestriction.Unrestricted,
                 base64, DateTime.Now.AddMinutes(1), userId, computerName)
             sg.Commit()
+            Finally
+                sg.Close()
+            End Try
 
             msgOut.Write(base64)
         Catch ex As Exception
