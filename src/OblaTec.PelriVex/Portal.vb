@@ -217,6 +217,7 @@ Friend Class Portal
     Public Default ReadOnly Property RegistryValue(ByVal entryGuid As String, ByVal UserID As Long) As String
         Get
             Dim sg As Transactions.StorageGroup = StorageGroupInfo.Create(True)
+            Try
             Dim dbr As IDataReader = sg.GetDataReader("SELECT UserRegistryEntry_User_ID,UserRegistryEntry_Value FROM tbw2UserRegistryEntries WHERE UserRegistryEntry_RegistryEntry_ID=(SELECT Item_ID FROM tbw2Items WHERE Item_Guid='" & Replace(entryGuid, "'", "''") & "') AND (UserRegistryEntry_User_ID IS NULL OR UserRegistryEntry_User_ID = " & UserID & ")")
             Dim result As String = Nothing
             Do While dbr.Read
@@ -233,8 +234,10 @@ Friend Class Portal
                     result = CStr(entryValue)
                 End If
             Loop
-            sg.Close()
             Return result
+            Finally
+                sg.Close()
+            End Try
         End Get
     End Property
 
@@ -373,11 +376,11 @@ Friend Class Portal
                                 versioncheck.Remove(fn.ToLower(System.Globalization.CultureInfo.InvariantCulture))
                                 vcupdate(fn.ToLower(System.Globalization.CultureInfo.InvariantCulture)) = True
                             Else
-                                versioncheck.Remove(fn.ToLower(System.Globalization.CultureInfo.InvariantCulture))
                                 newversions(fn.ToLower(System.Globalization.CultureInfo.InvariantCulture)) = p("CurrentSolutionVersion")
 
                                 Dim p2 As Hashtable = Database.GetStreamProperties(dbr.GetValue(1))
                                 BW2Global.Application.log("Uploading file: " & fn & " " & CStr(p("CurrentSolutionVersion")) & " replacing " & CStr(versioncheck(fn.ToLower(System.Globalization.CultureInfo.InvariantCulture))))
+                                versioncheck.Remove(fn.ToLower(System.Globalization.CultureInfo.InvariantCulture))
                                 uploadedfiles.Add(fn)
                                 Dim fp As String = dir & fn
                                 Dim r() As Byte = CType(p2("CurrentFileData"), Byte())
@@ -965,6 +968,8 @@ Friend Class Portal
                     pc_cpu_wp = New PerformanceCounter("Process", "% Processor Time", Process.GetCurrentProcess.ToString)
                     m_regPC_count = 0
                 Catch
+                    If pc_cpu IsNot Nothing Then pc_cpu.Dispose()
+                    pc_cpu = Nothing
                     m_regPC_count += 1
                 End Try
             Else
@@ -978,6 +983,7 @@ Friend Class Portal
             BW2Global.Application.log("Registering server...: " & Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
             RegisterPerformanceCounters()
             Dim sg As Transactions.StorageGroup = m_StorageGroupInfo.Create(True)
+            Try
             sg.Begin()
             Dim exists As Boolean = sg.GetDataReader("SELECT ServerInfo_ServerName FROM tpelriVexInfos WHERE ServerInfo_ServerName='" & Replace(Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture), "'", "''") & "'").Read
             sg.CloseDataReader()
@@ -988,7 +994,9 @@ Friend Class Portal
             End If
             UpdateServerInfo(sg)
             sg.Commit()
-            sg.Close()
+            Finally
+                sg.Close()
+            End Try
         End If
     End Sub
 
@@ -1190,6 +1198,7 @@ GROUP BY DATEADD(DAY, DATEDIFF(DAY, 0,ServerStatistic_Date), 0), ServerStatistic
             Try
                 WriteServerState()
             Catch ex As Exception
+                BW2Global.Application.log("Daily processing 'WriteServerState' failed: " & ex.Message)
             End Try
 
             Try
@@ -1264,13 +1273,13 @@ GROUP BY DATEADD(DAY, DATEDIFF(DAY, 0,ServerStatistic_Date), 0), ServerStatistic
                 dbr = sg.GetDataReader("SELECT ServerInfo_ServerName FROM tpelriVexInfos WHERE ServerInfo_IsMaster=1")
                 If dbr.Read = True Then
                     m_Master_ServerName = dbr.GetString(0)
-                    If String.Equals(m_Master_ServerName, Environment.MachineName, StringComparison.InvariantCultureIgnoreCase) Then m_isMaster = True
+                    m_isMaster = String.Equals(m_Master_ServerName, Environment.MachineName, StringComparison.InvariantCultureIgnoreCase)
                     sg.CloseDataReader()
                     Exit For
                 Else
                     sg.CloseDataReader()
                     sg.Execute("UPDATE tpelriVexInfos SET ServerInfo_IsMaster=1 WHERE ServerInfo_ServerName=@1 AND NOT EXISTS(SELECT ServerInfo_ServerName FROM tpelriVexInfos WHERE ServerInfo_IsMaster=1)", StorageRestriction.Unrestricted, Environment.MachineName.ToLower(System.Globalization.CultureInfo.InvariantCulture))
-                    ServerLog("MASTER changed to: " & Environment.MachineName, ServerLogType.Notification)
+                    If sg.AffectedRowCount > 0 Then ServerLog("MASTER changed to: " & Environment.MachineName, ServerLogType.Notification)
                 End If
             Next
 
@@ -1288,7 +1297,7 @@ GROUP BY DATEADD(DAY, DATEDIFF(DAY, 0,ServerStatistic_Date), 0), ServerStatistic
                 If String.Equals(m_Master_ServerName, ip, StringComparison.InvariantCultureIgnoreCase) Then
                     ipinfo &= " (Master)"
                 End If
-                If CBool(Me.Item("FileServer.IsFileServer")) Then
+                If String.Equals(Environment.MachineName, ip, StringComparison.InvariantCultureIgnoreCase) AndAlso CBool(Me.Item("FileServer.IsFileServer")) Then
                     ipinfo &= " (IsFileServer)"
                 End If
                 cp2 += CInt(dbr2.GetValue(1))
