@@ -241,7 +241,7 @@ Friend Class ServerEvents
                 Next
             Next
 
-            m_Count_ServerEvents_Sent += writtenCount
+            Threading.Interlocked.Add(m_Count_ServerEvents_Sent, writtenCount)
             ' Sessions are removed only after the events are written to the stream. Type 4
             ' removes the event's own session, and type 7 removes a specifically addressed
             ' destination.
@@ -332,7 +332,7 @@ Friend Class ServerEvents
 
                     Do While rd.Read
                         ' The writer lock is taken only once a row arrives and is held until
-                        ' the Finally, so empty polls never block readers.
+                        ' the Finally, so empty polls block readers only to trim the queue.
                         If Not m_Lock.IsWriterLockHeld Then m_Lock.AcquireWriterLock(m_Interval)
                         m_Count_ServerEvents_Generated += 1
                         Dim identicalEvent As Boolean = True
@@ -438,6 +438,7 @@ Friend Class ServerEvents
                 Next
 
                 If removeCount > 0 Then
+                    If Not m_Lock.IsWriterLockHeld Then m_Lock.AcquireWriterLock(m_Interval)
                     ' Keeps lockedCount on the first new entry after the front is removed,
                     ' never below 0.
                     If lockedCount < removeCount Then lockedCount = 0 Else lockedCount -= removeCount
