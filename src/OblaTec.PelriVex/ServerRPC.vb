@@ -164,8 +164,9 @@ Public Class ServerRPC
                 If T Is Nothing Then
                     T = rpcRequest.m_app.m_KnownTypes(m_classname.ToLower(System.Globalization.CultureInfo.InvariantCulture))
                 End If
-                If T Is Nothing Then
+                If T Is Nothing OrElse Not GetType(IServerPlugIn).IsAssignableFrom(T) Then
                     BW2Global.Application.logError("(" & rpcRequest.RequestID & ") Unknown class " & m_classname)
+                    Throw New BW2Exception("Unknown class " & m_classname)
                 End If
                 Dim PI As Object = Nothing
                 Dim fFlags As BindingFlags = BindingFlags.IgnoreCase Or BindingFlags.InvokeMethod
@@ -196,7 +197,7 @@ Public Class ServerRPC
                         End If
 
                         If PI IsNot Nothing Then
-                            fFlags = fFlags Or BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.Instance
+                            fFlags = fFlags Or BindingFlags.Public Or BindingFlags.Instance
                         Else
                             fFlags = fFlags Or BindingFlags.Static
                         End If
