@@ -39,9 +39,12 @@ Namespace Tools
         Public Sub Load(ByVal Filename As String)
             Dim FileStream As New FileStream(Filename, FileMode.Open, FileAccess.Read)
             Dim br As New BinaryReader(FileStream)
-            m_T.CreateFromBinaryReader(br)
-            br.Close()
-            FileStream.Close()
+            Try
+                m_T.CreateFromBinaryReader(br)
+            Finally
+                br.Close()
+                FileStream.Close()
+            End Try
             ' The loaded structure has no Column objects yet. Without AddCols, lookups by column
             ' name fail.
             AddCols()
@@ -429,7 +432,7 @@ Namespace Tools
                         Case DataTypeEnum.tByteArray
                             Dim o As Byte() = CType(Value, Byte())
                             Dim o2 As Byte() = CType(.Columns(ColIndex).Storage.ByteArrays(BaseRowIndex), Byte())
-                            If o.Length = o2.Length Then
+                            If o2 IsNot Nothing AndAlso o.Length = o2.Length Then
                                 Bl = True
                                 For i As Integer = 0 To o.GetUpperBound(0)
                                     If o(i) <> o2(i) Then
@@ -494,7 +497,7 @@ Namespace Tools
                                 Case DataTypeEnum.tDecimal
                                     Try : .Storage.Decimals(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), Decimal) : Catch : .Storage.Decimals(RowIndex) = 0 : End Try
                                 Case DataTypeEnum.tDate
-                                    If IsDate(Table.GetValue(0, Cols.Column(ColIndex).m_Index)) Then
+                                    If IsDate(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index)) Then
                                         .Storage.Dates(RowIndex) = CType(Table.GetValue(TableRowIndex, Cols.Column(ColIndex).m_Index), DateTime)
                                     Else
                                         .Storage.Dates(RowIndex) = Nothing
@@ -684,6 +687,7 @@ Namespace Tools
         ''' </summary>
         Private Sub AddCols()
             Dim I As Integer
+            m_Columns.m_HT.Clear()
             For I = 0 To m_T.ColumnCount - 1
                 Dim nCol As Column = New Column(m_Columns)
                 nCol.m_Index = I
@@ -746,6 +750,7 @@ Namespace Tools
             m_SortIndices = New SortIndexes(Me)
             ReDim m_T.Columns(-1)
             ReDim m_T.SortFields(-1)
+            m_T.CurrentRowIndex = -1
         End Sub
 
         ''' <summary>
