@@ -331,7 +331,7 @@ Public Class SqlTrxStorageGroup : Implements StorageGroup, IIsolationLevelSuppor
                         Dim sName As String = "@" + .Key
                         Dim param As SqlParameter = dbcmd.CreateParameter()
                         param.ParameterName = sName
-                        param.Value = .Value
+                        param.Value = If(.Value Is Nothing, DBNull.Value, .Value)
                         param.Direction = System.Data.ParameterDirection.Input
                         If TypeOf (.Value) Is Byte() Then param.SqlDbType = SqlDbType.Image
                         dbcmd.Parameters.Add(param)
