@@ -382,7 +382,7 @@ Public Class ChartAxes
         End Sub
 
         Public Function CountMinNodes(ByVal ColumnIndex As Integer) As Integer
-            Dim MinNode As Integer = 1
+            Dim MinNode As Integer = Integer.MaxValue
             Dim PrevValue As Object = CType(Node(0).Value, ArrayList)(ColumnIndex)
             Dim CrtNode As Integer = 1
 
@@ -399,6 +399,10 @@ Public Class ChartAxes
                     CrtNode = 1
                 End If
             Next
+
+            If CrtNode < MinNode Then
+                MinNode = CrtNode
+            End If
 
             Return MinNode
         End Function
