@@ -67,7 +67,7 @@ Public Class ChartLegend
                 End If
             Next
             If m_Legends.Count > 0 Then
-                m_Legends.Sort(New LegendSort(0, m_ValueSortTypes(0), Column.SortType))
+                m_Legends.Sort(New LegendSort(0, m_ValueSortTypes(m_ValueSortTypes.Count - 1), Column.SortType))
             End If
         End Sub
 
@@ -282,6 +282,7 @@ Public Class ChartLegend
         ''' quarter columns always sort as integers, whatever their stored type.
         ''' </summary>
         Private Sub SetSortTypes(ByVal table As OblaTec.BW2Browser.Tools.Table, ByVal Columns As List(Of ChartSeries.Column))
+            m_ValueSortTypes.Clear()
 
             For Each Column As ChartSeries.Column In Columns
                 Dim Type As ChartAxes.AxisSort = ChartAxes.AxisSort.SortString
@@ -315,7 +316,7 @@ Public Class ChartLegend
 
         ''' <summary>
         ''' Sorts the whole list by the first column, then for each later column sorts every
-        ''' contiguous run of legends that share the same segment of the column just before it.
+        ''' contiguous run of legends that share the same segments up to the column just before it.
         ''' Example: "2023_3", "2022_1", "2023_1" becomes "2022_1", "2023_3", "2023_1", then the
         ''' "2023" run (start 1, count 2) is sorted by the second segment.
         ''' </summary>
@@ -338,7 +339,7 @@ Public Class ChartLegend
             Dim Result As New ArrayList
             For Each Legend As Legend In m_Legends
                 Dim Vals() As String = Legend.Value.ToString.Split(CChar("_"))
-                Dim Val As String = Vals(ColumnIndex)
+                Dim Val As String = String.Join("_", Vals, 0, ColumnIndex + 1)
                 If Not Result.Contains(Val) Then
                     Result.Add(Val)
                 End If
@@ -347,7 +348,7 @@ Public Class ChartLegend
         End Function
 
         ''' <summary>
-        ''' Records each maximal contiguous run of legends whose segment at ColumnIndex equals
+        ''' Records each maximal contiguous run of legends whose segments up to ColumnIndex equal
         ''' Value, as parallel start and count lists. Only the list order is used, so it relies on
         ''' the previous sort having grouped equal segments.
         ''' </summary>
@@ -356,7 +357,7 @@ Public Class ChartLegend
             Dim rangeCount As Integer = 0
             For I As Integer = 0 To m_Legends.Count - 1
                 Dim Vals() As String = m_Legends(I).Value.ToString.Split(CChar("_"))
-                Dim Val As String = Vals(ColumnIndex)
+                Dim Val As String = String.Join("_", Vals, 0, ColumnIndex + 1)
                 If Value.Equals(Val) Then
                     If start = -1 Then
                         start = I
