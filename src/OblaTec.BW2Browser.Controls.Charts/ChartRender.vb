@@ -376,9 +376,11 @@ Public Class ChartRender
 				Dim SmallFont As New Font(m_Font.FontFamily, FontSize, m_Font.Style, GraphicsUnit.Pixel)
 				If m_chart.Skin.ControlSkin.MeasureString(m_Graphic, MaxText, SmallFont).Height < TextSize.Height Then
 					LenText =m_chart.Skin.ControlSkin.MeasureString(m_Graphic, MaxText, SmallFont).Width
+					If m_BarTxtFont IsNot Nothing AndAlso m_BarTxtFont IsNot m_Font Then m_BarTxtFont.Dispose()
 					m_BarTxtFont = SmallFont
 				Else
 					LenText =TextSize.Width
+					SmallFont.Dispose()
 					m_BarTxtFont = m_Font
 				End If
 			Else
@@ -729,9 +731,9 @@ Public Class ChartRender
 					' Number of nodes skipped between single-column labels when a line of text is
 					' taller than a slot. Example: text 15 px high and slots 6 px wide give
 					' ceil(2.5) = 3, so every fourth node is labelled. Node 0 is always labelled
-					' because the counter starts at 0.
+					' because the counter starts at the skip count.
 					NoSkippedNode =CalculateXAxisNoNode(Axis)
-					IndexNodeCounter =0
+					IndexNodeCounter =NoSkippedNode
 					Dim Dir As ChartAxes.AxisTextDirection =CType(Axis.TextDirection(0), ChartAxes.AxisTextDirection)
 					For i As Integer =0 To Axis.CountNodes - 1
 
@@ -1271,6 +1273,9 @@ Public Class ChartRender
 		Dim PieRegion As New Region(pathPie)
 
 		EllipseRegion.Intersect(PieRegion)
+		PieRegion.Dispose()
+		pathPie.Dispose()
+		pathEllips.Dispose()
 
 		Return EllipseRegion
 	End Function
@@ -1431,7 +1436,7 @@ Public Class ChartRender
 			r.Exclude(ClipAxis)
 		End If
 
-		If XAxis.EndPoint.X > LeftX + RegionWidth Then
+		If XAxis.EndPoint.X < LeftX + RegionWidth Then
 			Dim ClipAxis As New GraphicsPath()
 			ClipAxis.AddRectangle(New RectangleF(YAxis.Position.X + XAxis.Length, YAxis.Position.Y, RegionWidth, YAxis.Length))
 			r.Exclude(ClipAxis)
@@ -1496,8 +1501,8 @@ Public Class ChartRender
 		Dim x1 As Double =Math.Abs(V.Y - P1.Y)
 		Dim y3 As Double =Math.Abs(P2.X - V.X)
 		Dim d0 As Double =Math.Sqrt(Math.Pow(x1, 2) + Math.Pow(y3, 2))
-		Dim sina As Double =Math.Sin(x1 / d0)
-		Dim sinb As Double =Math.Sin(y3 / d0)
+		Dim sina As Double =Math.Asin(x1 / d0)
+		Dim sinb As Double =Math.Asin(y3 / d0)
 
 		Dim Lwidth_2 As Single =LineWidth / 2
 
@@ -1711,6 +1716,9 @@ Public Class ChartRender
 				If Serie.Type = ChartType.Pie Then
 					For Each Legend As ChartLegend.Legend In Serie.Legend.LegendList
 						Caption =Serie.SerieCaptionName & " (" & Legend.Caption & ")"
+						If Caption.Length > MaxCaption.Length Then
+							MaxCaption = Caption
+						End If
 					Next Legend
 					' The longest caption is chosen by character count and only then measured.
 					If Caption.Length > MaxCaption.Length Then
