@@ -980,7 +980,7 @@ Public Class WindowsForm
     Private Sub WmNCMouseMove(ByRef msg As System.Windows.Forms.Message)
         ' The WM_NC_MOUSEMOVE message is fired whenever the mouse is moved in the non client area & we wish to track this
         ' so that we can (e.g.) paint highlights in the non-client bars
-        Dim screenPoint As New Point(msg.LParam.ToInt32())
+        Dim screenPoint As New Point(NativeMethods.GetShort(NativeMethods.GetLoWord(msg.LParam)), NativeMethods.GetShort(NativeMethods.GetHiWord(msg.LParam)))
         Dim windowPoint As Point = PointToWindow(screenPoint)
 
         NonClientMouseMove(New MouseEventArgs(System.Windows.Forms.MouseButtons.None, 0, windowPoint.X, windowPoint.Y, 0))
@@ -1021,7 +1021,7 @@ Public Class WindowsForm
             ' A press is cancelled if the button is released outside the pressed button's bounds.
             ' This matches standard button behaviour: pressing, dragging away and releasing does
             ' nothing.
-            If Not bounds.Contains(PointToWindow(New Point(msg.LParam.ToInt32()))) Then
+            If Not bounds.Contains(PointToWindow(New Point(NativeMethods.GetShort(NativeMethods.GetLoWord(msg.LParam)), NativeMethods.GetShort(NativeMethods.GetHiWord(msg.LParam))))) Then
                 m_PressedButton = Nothing
             End If
         End If
@@ -1066,7 +1066,7 @@ Public Class WindowsForm
 
     Private Sub WmNCLButtonDown(ByRef msg As System.Windows.Forms.Message)
         ' The WM_NC_LBUTTON_DOWN message is fired when the left mouse button is pressed in the non client area
-        Dim screenPoint As New Point(msg.LParam.ToInt32())
+        Dim screenPoint As New Point(NativeMethods.GetShort(NativeMethods.GetLoWord(msg.LParam)), NativeMethods.GetShort(NativeMethods.GetHiWord(msg.LParam)))
         Dim windowPoint As Point = PointToWindow(screenPoint)
 
         ' Popups and menus are closed before DefWndProc. On the caption or border, the default
@@ -1118,7 +1118,7 @@ Public Class WindowsForm
         Select Case msg.WParam.ToInt32()
             Case HitTest.Caption, HitTest.Sysmenu
 
-                Dim pt As Point = PointToWindow(New Point(msg.LParam.ToInt32()))
+                Dim pt As Point = PointToWindow(New Point(NativeMethods.GetShort(NativeMethods.GetLoWord(msg.LParam)), NativeMethods.GetShort(NativeMethods.GetHiWord(msg.LParam))))
                 Dim x As Integer = pt.X
                 Dim y As Integer = pt.Y
 
