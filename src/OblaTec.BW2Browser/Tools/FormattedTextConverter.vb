@@ -411,7 +411,7 @@ Public Class FormattedTextConverter
 								If Not paragraphStyle Is Nothing Then
 									rtb.SelectionFont = paragraphStyle.Font
 									rtb.SelectionColor = paragraphStyle.Color
-								Else
+								ElseIf Not tagStyle.Value Is Nothing Then
 									rtb.SelectionFont = tagStyle.Value.Font
 									rtb.SelectionColor = tagStyle.Value.Color
 								End If
