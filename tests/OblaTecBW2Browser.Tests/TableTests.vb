@@ -105,4 +105,14 @@ Public Class TableTests
         Assert.Equal(7L, CLng(copy.GetValue(3, "Amount")))
     End Sub
 
+    <Fact>
+    Public Sub DeletingAColumnBeforeARelatedColumn_KeepsItsParent()
+        Dim t As New Table()
+        t.Columns.Add("Name", DataTypeEnum.tString)
+        t.Columns.Add("Parent_ID", DataTypeEnum.tLong)
+        t.Columns.AddRelated("Parent_Text", "Parent_ID", "Short", "Parent_ID", LoggedInPortal.Portal())
+        t.Columns.Delete(t.Columns.Column("Name"))
+        Assert.Equal(t.Columns.Column("Parent_ID").Index, t.Columns.Column("Parent_Text").TranslatedFrom)
+    End Sub
+
 End Class
