@@ -47,8 +47,8 @@ Namespace Tools
             Dim MenuBar As MenuBar
             ' A stored layout for this key wins over both the list entries and the item's own
             ' children.
-            If Item.Menus.m_Layouts.ContainsKey(Item.Key) Then
-                MenuBar = CType(Item.Menus.m_Layouts.Item(Item.Key), MenuBar)
+            If Item.Menus.m_Layouts.ContainsKey(Item.FullKey) Then
+                MenuBar = CType(Item.Menus.m_Layouts.Item(Item.FullKey), MenuBar)
                 MenuBar.CleanUpSeparators()
                 Return MenuBar
             ElseIf m_ListItems.Length > 0 Then
