@@ -37,7 +37,12 @@ Namespace Tools.OfficeIntegration.Word
         End Sub
         Public Sub New(ByVal Portal As Portal, ByVal Template As String)
             Init(Portal)
-            NewInnerTemplate(Template)
+            Try
+                NewInnerTemplate(Template)
+            Catch
+                m_App.Dispose()
+                Throw
+            End Try
         End Sub
         Public Sub New(ByVal Portal As Portal, ByVal File As String, ByVal Access As AccessMethod)
             Init(Portal)
