@@ -38,6 +38,7 @@ Namespace Tools.OfficeIntegration.Excel
 			Try
 				m_XLBook = m_App.InnerApplication.Workbooks.Add(Template)
 			Catch ex As Exception
+				Me.Application.Release()
 				Throw New BW2IOException(Template, ex)
 			End Try
 		End Sub
