@@ -88,12 +88,15 @@ Namespace Tools.OfficeIntegration.Excel
 		Public Sub Close(Optional SaveChanges As Boolean = True)
 			' Every later step is tried even if an earlier one fails, so the book and application
 			' are still released.
+			Dim SaveError As Exception = Nothing
 			On Error Resume Next
 			If (m_XLBook IsNot Nothing) Then
 				' A workbook created for a path that did not exist (or was overwritten) is first
 				' written to that path. Close(SaveChanges) then applies to that saved file.
 				If (m_CreatedFileName <> "") Then
+					Err.Clear()
 					SaveAs(m_CreatedFileName)
+					If Err.Number <> 0 Then SaveError = Err.GetException()
 				End If
 
 				m_XLBook.Close(SaveChanges)
@@ -106,6 +109,10 @@ Namespace Tools.OfficeIntegration.Excel
 			End If
 
 			Release()
+			If SaveError IsNot Nothing Then
+				On Error GoTo 0
+				Throw SaveError
+			End If
 		End Sub
 
 		Public Sub Release()
