@@ -299,7 +299,7 @@ Public Class DataImporter
                     Return "NULL"
                 Else
                     obj = CDec(s)
-                    Return obj
+                    Return CDec(obj).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 End If
 
             Case BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, BusinessProperty.BusinessPropertyDataTypeEnum.tID
