@@ -46,6 +46,7 @@ Public Structure SetPropertyValueMenuKey
             ' Split cuts at every ":", so a value containing ":" gives more than three parts and
             ' the parse fails. "setpropertyvalue:Color:Red" gives the name "color" and the value
             ' "Red".
+            If (String.IsNullOrEmpty(values(1))) Then Return False
             result = New SetPropertyValueMenuKey(values(1), values(2))
             Return True
         End If
