@@ -498,6 +498,7 @@ Partial Public Class Portal
                     Next CheckNumber
 
                 End If
+                j += 1
             End While
 
             ' The dialog opens only when at least one BO conflicts.
