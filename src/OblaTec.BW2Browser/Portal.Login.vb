@@ -185,6 +185,7 @@ Partial Public Class Portal
             Try
                 lm.Request()
             Catch ex As Exception
+                Me.m_App.StatusProgressVisible = lastVis
                 m_Trace.BW2Trace(ex, Me)
                 m_Trace.Close()
                 Return ex.Message
