@@ -173,14 +173,15 @@ Partial Public Class Portal
                 ' most TimeoutPerDBCommand. For example, 35000 gives 33000 unless the cap is
                 ' lower, and 6000 gives 5000.
                 dbs.AddCommandTimeout(Math.Min(PortalSettings.TimeoutPerDBCommand, Math.Max(dbs.Timeout - 2000, 5000)))
+                Dim query = Statement
                 If Statement.IndexOf("/*ISOLATION:STANDARD*/") < 0 Then
                     If PortalSettings.GetTablesAsSnapShot Then
                         dbs.AddIsolationLevel("SNAPSHOT")
                     End If
                 Else
-                    Statement = Statement.Replace("/*ISOLATION:STANDARD*/", "")
+                    query = Statement.Replace("/*ISOLATION:STANDARD*/", "")
                 End If
-                dbs.AddSelect("query", Statement)
+                dbs.AddSelect("query", query)
                 Try
                     Dim TempTable = dbs.Execute.GetTable("query")
                     If TempTable Is Nothing Then
@@ -218,11 +219,12 @@ Partial Public Class Portal
                 ' plus a 30000 base give 45000 on the first try, plus TimeoutPerTableTry for each
                 ' retry.
                 dbs.Timeout = Statements.Length * PortalSettings.TimeoutPerTableStatement + PortalSettings.TimeoutPerTable + PortalSettings.TimeoutPerTableTry * (rr - 1)
-                ExtractIsolation(dbs, Statements)
+                Dim stmts = CType(Statements.Clone(), String())
+                ExtractIsolation(dbs, stmts)
                 For i = 0 To Statements.GetUpperBound(0)
                     ' Empty statements get no select, but their index is kept, so result(i) still
                     ' lines up with Statements(i).
-                    If Statements(i) <> "" Then dbs.AddSelect("query_" & i, Statements(i))
+                    If stmts(i) <> "" Then dbs.AddSelect("query_" & i, stmts(i))
                 Next
                 Try
                     Dim DBSRes = dbs.Execute()
@@ -278,9 +280,10 @@ Partial Public Class Portal
                 dbs.Timeout = Statements.Length * PortalSettings.TimeoutPerTableStatement + PortalSettings.TimeoutPerTable + PortalSettings.TimeoutPerTableTry * (rr - 1)
                 ' Same as GetTables, except that AutomaticCacheUpdate is off.
                 dbs.AutomaticCacheUpdate = False
-                ExtractIsolation(dbs, Statements)
+                Dim stmts = CType(Statements.Clone(), String())
+                ExtractIsolation(dbs, stmts)
                 For i = 0 To Statements.GetUpperBound(0)
-                    If Statements(i) <> "" Then dbs.AddSelect("query_" & i, Statements(i))
+                    If stmts(i) <> "" Then dbs.AddSelect("query_" & i, stmts(i))
                 Next
                 Try
                     Dim DBSRes = dbs.Execute()
@@ -333,9 +336,10 @@ Partial Public Class Portal
                 dbs.Timeout = timeout
                 dbs.AddCommandTimeout(Math.Max(dbs.Timeout - 2000, 5000))
                 dbs.AutomaticCacheUpdate = False
-                ExtractIsolation(dbs, Statements)
+                Dim stmts = CType(Statements.Clone(), String())
+                ExtractIsolation(dbs, stmts)
                 For i = 0 To Statements.GetUpperBound(0)
-                    If Statements(i) <> "" Then dbs.AddSelect("query_" & i, Statements(i))
+                    If stmts(i) <> "" Then dbs.AddSelect("query_" & i, stmts(i))
                 Next
                 Try
                     Dim DBSRes = dbs.Execute()
@@ -382,14 +386,15 @@ Partial Public Class Portal
                 dbs.AutomaticCacheUpdate = False
                 dbs.Timeout = PortalSettings.TimeoutPerTable + PortalSettings.TimeoutPerTableTry * (p_count - 1) + PortalSettings.TimeoutPerTableStatement
                 dbs.AddCommandTimeout(Math.Min(PortalSettings.TimeoutPerDBCommand, Math.Max(dbs.Timeout - 2000, 5000)))
+                Dim query = Statement
                 If Statement.IndexOf("/*ISOLATION:STANDARD*/") < 0 Then
                     If PortalSettings.GetTablesAsSnapShot Then
                         dbs.AddIsolationLevel("SNAPSHOT")
                     End If
                 Else
-                    Statement = Statement.Replace("/*ISOLATION:STANDARD*/", "")
+                    query = Statement.Replace("/*ISOLATION:STANDARD*/", "")
                 End If
-                dbs.AddSelect("query", Statement)
+                dbs.AddSelect("query", query)
                 Try
                     Dim res = dbs.Execute.GetTable("query")
                     If res Is Nothing Then
@@ -421,14 +426,15 @@ Partial Public Class Portal
                 ' Uses the GetValue timeouts instead of the table timeouts, growing by
                 ' TimeoutPerGetValueTry per try.
                 dbs.Timeout = PortalSettings.TimeoutPerGetValue + (p_count - 1) * PortalSettings.TimeoutPerGetValueTry + PortalSettings.TimeoutPerGetValueStatement
+                Dim query = Statement
                 If Statement.IndexOf("/*ISOLATION:STANDARD*/") < 0 Then
                     If PortalSettings.GetTablesAsSnapShot Then
                         dbs.AddIsolationLevel("SNAPSHOT")
                     End If
                 Else
-                    Statement = Statement.Replace("/*ISOLATION:STANDARD*/", "")
+                    query = Statement.Replace("/*ISOLATION:STANDARD*/", "")
                 End If
-                dbs.AddSelect("query", Statement)
+                dbs.AddSelect("query", query)
                 Try
                     Dim tmpTable = dbs.Execute.GetTable("query")
                     ' A null table returns Nothing here instead of throwing as GetTable does.
