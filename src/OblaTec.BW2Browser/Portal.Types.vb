@@ -91,14 +91,15 @@ Partial Public Class Portal
                 dbs.AddCommandTimeout(Math.Min(PortalSettings.TimeoutPerDBCommand, Math.Max(dbs.Timeout - 2000, 5000)))
                 ' The marker opts a statement out of snapshot isolation. It is stripped before the
                 ' statement is sent.
+                Dim query = Statement
                 If Statement.IndexOf("/*ISOLATION:STANDARD*/") < 0 Then
                     If PortalSettings.GetTablesAsSnapShot Then
                         dbs.AddIsolationLevel("SNAPSHOT")
                     End If
                 Else
-                    Statement = Statement.Replace("/*ISOLATION:STANDARD*/", "")
+                    query = Statement.Replace("/*ISOLATION:STANDARD*/", "")
                 End If
-                dbs.AddSelect("query", Statement)
+                dbs.AddSelect("query", query)
                 Try
                     Dim rset = Await dbs.ExecuteAsync(cancelToken)
                     Dim t = rset.GetTable("query")
