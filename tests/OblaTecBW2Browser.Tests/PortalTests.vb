@@ -26,4 +26,18 @@ Public Class PortalTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Invalidating a GUID whose earlier lookup found no item lets the next lookup ask the
+    ''' database again.
+    ''' </summary>
+    <Fact>
+    Public Sub RemoveItemInfoCache_ForgetsAFailedLookup()
+        Dim p = LoggedInPortal.Begin()
+        Const itemGuid As String = "3f0c8a51-2d6e-4b7a-9c1f-5e4d3c2b1a09"
+        Assert.Throws(Of ArgumentException)(Sub() p.GetItemIDbyGUID(itemGuid))
+        LoggedInPortal.Rows(itemGuid, "Item_ID,Item_BOID", 42L, 7L)
+        p.RemoveItemInfoCache(0, itemGuid)
+        Assert.Equal(42L, p.GetItemIDbyGUID(itemGuid))
+    End Sub
+
 End Class
