@@ -40,4 +40,26 @@ Public Class PortalTests
         Assert.Equal(42L, p.GetItemIDbyGUID(itemGuid))
     End Sub
 
+    ''' <summary>
+    ''' A portal that portals.xml lists twice is one portal, reached at the URL of its first entry.
+    ''' </summary>
+    <Fact>
+    Public Sub PortalsXml_APortalListedTwiceIsReadOnce()
+        Dim previous As Application = Application.CurrentInstance
+        Dim root As String = Path.Combine(Path.GetTempPath(), "g5-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(root)
+        Dim entry As String = "<Portal><Guid>{{00000000-0000-0000-0000-000000000042}}</Guid><DisplayName>{0}</DisplayName><ConnectionURL>http://{0}/</ConnectionURL></Portal>"
+        Dim xml As String = "<Configuration><Portals>" & String.Format(entry, "first") & String.Format(entry, "second") & "</Portals></Configuration>"
+        File.WriteAllText(Path.Combine(root, "portals.xml"), xml)
+        File.WriteAllText(root & "\portals.xml", xml)
+        Try
+            Dim app As New Application(root, root)
+            Dim portals As Object = GetType(Application).GetField("m_Portals", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(app)
+            Assert.Equal(1, CInt(portals.GetType().GetProperty("Count").GetValue(portals)))
+            Assert.Equal(New String() {"http://first/"}, CType(app.SharedHashTable("Settings.{00000000-0000-0000-0000-000000000042}.URLs"), String()))
+        Finally
+            GetType(Application).GetField("ms_Instance", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, previous)
+        End Try
+    End Sub
+
 End Class
