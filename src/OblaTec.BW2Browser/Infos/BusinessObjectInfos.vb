@@ -363,7 +363,7 @@ Namespace Infos
 
         Protected Overrides Sub OnCacheItemChanged(ByVal ItemID As Long, ByVal boi As BusinessObjectInfo)
             ' m_BOID is 0 until first resolved and -1 once resolution failed, after which all
-            ' changes are ignored.
+            ' changes are ignored until the next OnInit.
             If m_BOID = 0 Then
                 Try
                     m_GroupBOID = Portal.GetItemIDbyGUID("957f6f11-c47e-4237-aab4-8cf31318fd22")
@@ -436,6 +436,7 @@ Namespace Infos
         End Sub
 
         Protected Overrides Sub OnInit()
+            m_BOID = 0
             m_idmap.Clear()
             m_BOGMembers.Clear()
             Try
