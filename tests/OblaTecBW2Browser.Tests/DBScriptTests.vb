@@ -73,6 +73,16 @@ Public Class DBScriptTests
         Assert.Equal({"A", "k", "C"}, Commands(dbs).Select(Function(c) c(2)).ToArray())
     End Sub
 
+    ''' <summary>
+    ''' On a server below version 4 a null-expected check goes out once, wrapped in a SELECT.
+    ''' </summary>
+    <Fact>
+    Public Sub AddCheckEmpty_OnAnOldServer_SendsOneWrappedCheck()
+        Dim dbs As DBScript = NewScript()
+        dbs.AddCheck(CheckType.Empty, "x IS NULL")
+        Assert.Equal({"STR", "CHECK", "1", "SELECT 1 AS res WHERE x IS NULL"}, Commands(dbs).Single())
+    End Sub
+
     <Fact>
     Public Sub EstimatedSize_GrowsByTheCommandEstimate()
         Dim dbs As DBScript = NewScript()
