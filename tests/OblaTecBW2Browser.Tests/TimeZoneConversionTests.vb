@@ -52,6 +52,20 @@ Public Class TimeZoneConversionTests
         Assert.Equal(New DateTime(2024, 2, 29), c.ToClientTime("Task_Due", New DateTime(2024, 3, 1)))
     End Sub
 
+    ''' <summary>
+    ''' A date goes to the server from the client's zone, not the machine's. Client UTC-14 and
+    ''' server UTC-13 lie west of every machine zone: client midnight of 1 March is 01:00 at the
+    ''' server, so 2 March is stored.
+    ''' </summary>
+    <Fact>
+    Public Sub DateProperty_ToServerTime_StartsFromTheClientZone()
+        Dim c As TimeZoneConverter = NewConverter()
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        GetType(TimeZoneConverter).GetField("m_ServerTimeZone", flags).SetValue(c, TimeZoneInfo.CreateCustomTimeZone("Test-13", TimeSpan.FromHours(-13), "Test-13", "Test-13"))
+        GetType(TimeZoneConverter).GetField("m_LocalTimeZone", flags).SetValue(c, TimeZoneInfo.CreateCustomTimeZone("Test-14", TimeSpan.FromHours(-14), "Test-14", "Test-14"))
+        Assert.Equal(New DateTime(2024, 3, 2), c.ToServerTime("Task_Due", New DateTime(2024, 3, 1)))
+    End Sub
+
     <Fact>
     Public Sub IsRequiredForProperty_KnowsTheConvertedProperties()
         Dim c As TimeZoneConverter = NewConverter()
