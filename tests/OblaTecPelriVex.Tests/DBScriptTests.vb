@@ -118,4 +118,24 @@ Public Class DBScriptTests
         Assert.Equal("step-7", ex.Mark)
         Assert.Contains("tbw2NoSuchTable", ex.Message, StringComparison.OrdinalIgnoreCase)
     End Sub
+
+    <Fact>
+    Public Sub Proc_InAFalseBranchIsSkippedAndTheScriptGoesOn()
+        Dim ms As New MemoryStream()
+        Dim bw As New BinaryWriter(ms)
+        bw.Write(5)
+        bw.Write("STR") : bw.Write("IF") : bw.Write(CStr(CInt(DBCondition.CompareValue))) : bw.Write("2>=10")
+        bw.Write("STR") : bw.Write("SELECT") : bw.Write("DBScript") : bw.Write("SELECT 1 AS DBScript_ID")
+        bw.Write("PROC") : bw.Write("Forward") : bw.Write("BW2_Images_DBScript_Data") : bw.Write(1)
+        bw.Write("ID") : bw.Write(CByte(DataTypeEnum.tString)) : bw.Write("[{ResultSet.DBScript.DBScript_ID}]")
+        bw.Write("STR") : bw.Write("ENDIF") : bw.Write("") : bw.Write("")
+        bw.Write("STR") : bw.Write("SELECT") : bw.Write("after") : bw.Write("SELECT 3 AS x")
+        Dim output As New MemoryStream()
+        Using script As New DBScript(m_handler, m_sess)
+            script.HandleRequest(New BinaryReader(New MemoryStream(ms.ToArray())), New BinaryWriter(output))
+        End Using
+        Dim name As String = Nothing
+        Assert.Equal({"3"}, ReadTable(New BinaryReader(New MemoryStream(output.ToArray())), name).ToArray())
+        Assert.Equal("after", name)
+    End Sub
 End Class
