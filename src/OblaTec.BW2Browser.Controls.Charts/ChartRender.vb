@@ -524,9 +524,11 @@ Public Class ChartRender
 			Dim SmallSize As SizeF =m_chart.Skin.ControlSkin.MeasureString(m_Graphic, MaxText, SmallFont)
 			If SmallSize.Height < TextSize.Height Then
 				LenText =m_chart.Skin.ControlSkin.MeasureString(m_Graphic, MaxText, SmallFont).Width
+				If m_BarTxtFont IsNot Nothing AndAlso m_BarTxtFont IsNot m_Font Then m_BarTxtFont.Dispose()
 				m_BarTxtFont = SmallFont
 			Else
 				LenText =TextSize.Width
+				SmallFont.Dispose()
 				m_BarTxtFont = m_Font
 			End If
 		Else
