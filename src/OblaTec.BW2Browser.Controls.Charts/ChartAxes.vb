@@ -826,7 +826,7 @@ Public Class ChartAxes
 
         ''' <summary>
         ''' Sorts by column 0. Then, for each later column i, it sorts every contiguous run of equal
-        ''' values in column i - 1 by column i. List.Sort is not stable, so nodes that compare equal
+        ''' values in columns 0 to i - 1 by column i. List.Sort is not stable, so nodes that compare equal
         ''' may change order.
         ''' </summary>
         Private Sub SortNodes()
@@ -851,19 +851,17 @@ Public Class ChartAxes
 
         Private Function GetDistinctValueList(ByVal ColumnIndex As Integer) As ArrayList
             Dim valueList As New ArrayList()
-            valueList.Add(CType(Node(0).Value, ArrayList)(ColumnIndex))
+            valueList.Add(String.Join("_", CType(Node(0).Value, ArrayList).GetRange(0, ColumnIndex + 1).ToArray()))
 
 
             For i As Integer = 1 To m_Nodes.Count - 1
-                Dim value As Object = CType(Node(i).Value, ArrayList)(ColumnIndex)
+                Dim value As Object = String.Join("_", CType(Node(i).Value, ArrayList).GetRange(0, ColumnIndex + 1).ToArray())
 
                 If valueList.IndexOf(value) = -1 Then
                     valueList.Add(value)
                 End If
             Next
 
-            ' ArrayList.Sort needs the values to be comparable with each other; mixed types in one
-            ' column throw InvalidOperationException.
             valueList.Sort()
 
             Return valueList
@@ -874,7 +872,7 @@ Public Class ChartAxes
             Dim count As Integer = 0
 
             For i As Integer = 0 To m_Nodes.Count - 1
-                Dim temp As Object = CType(Node(i).Value, ArrayList)(ColumnIndex)
+                Dim temp As Object = String.Join("_", CType(Node(i).Value, ArrayList).GetRange(0, ColumnIndex + 1).ToArray())
 
                 If Value.Equals((temp)) Then
                     If startI = -1 Then
