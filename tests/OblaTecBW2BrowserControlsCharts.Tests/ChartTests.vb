@@ -149,6 +149,52 @@ Public Class ChartTests
         Assert.True(serie.IsContains(50, 90, a.GetYAxis()))
         Assert.False(serie.IsContains(50, 20, a.GetYAxis()))
     End Sub
+
+    ''' <summary>
+    ''' A series of year, quarter and month columns where 2022 ends and 2023 starts in the same
+    ''' quarter, so the quarter run crosses the year boundary.
+    ''' </summary>
+    Private Shared Function YearQuarterMonthSerie() As ChartSeries.Serie
+        Dim t As New OblaTec.BW2Browser.Tools.Table()
+        For Each name As String In {"Year", "Quarter", "Month"}
+            t.Columns.Add(name, OblaTec.BW2Global.DataTypeEnum.tInteger)
+        Next
+        t.Rows.Add(2)
+        For Each r() As Integer In {({0, 2022, 4, 12}), ({1, 2023, 4, 10})}
+            t.SetValue(r(0), "Year", r(1)) : t.SetValue(r(0), "Quarter", r(2)) : t.SetValue(r(0), "Month", r(3))
+        Next
+        Dim serie As New ChartSeries.Serie("s")
+        serie.DataTable = t
+        For Each name As String In {"Year", "Quarter", "Month"}
+            serie.AddColumnValueAxis(name, name)
+            serie.AddColumnCategoryAxis(name, name)
+        Next
+        Return serie
+    End Function
+
+    <Fact>
+    Public Sub LegendsOfThreeColumnsKeepTheYearsInOrder()
+        Dim serie As ChartSeries.Serie = YearQuarterMonthSerie()
+
+        serie.InitLegends()
+
+        Assert.Equal({"2022_4_12", "2023_4_10"}, serie.Legend.LegendList.Select(Function(l) CStr(l.Value)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub XAxisNodesOfThreeColumnsKeepTheOuterColumnInOrder()
+        Dim serie As ChartSeries.Serie = YearQuarterMonthSerie()
+        Dim axis As New ChartAxes.Axis(ChartAxes.AxisType.AxisX, ChartRender.ChartType.Bar)
+        For i As Integer = 0 To 2
+            axis.SetSortType(i, ChartRender.SortType.Acsending)
+        Next
+
+        axis.CreateXAxisNodes(serie.DataTable, serie.ColumnCategoryAxis, Nothing)
+
+        ' A node's value lists the columns last to first (month, quarter, year), so the month
+        ' is the outer sort here.
+        Assert.Equal({10, 12}, Enumerable.Range(0, 2).Select(Function(i) CInt(CType(axis(i).Value, ArrayList)(0))).ToArray())
+    End Sub
 End Class
 
 Public Class ChartControlTests
