@@ -467,7 +467,7 @@ Partial Public Class Table
                         Dim a(), b() As Byte
                         a = CType(Value, Byte())
                         b = CType(Me.m_T.Columns(c).Storage.ByteArrays(i), Byte())
-                        If a.Length = b.Length Then
+                        If b IsNot Nothing AndAlso a.Length = b.Length Then
                             r = True
                             For j As Integer = 0 To a.GetUpperBound(0)
                                 If a(j) <> b(j) Then
@@ -839,6 +839,7 @@ Partial Public Class Table
 
     Private Sub AddCols()
         Dim col As Column
+        Me.m_Columns.m_HT.Clear()
         For i As Integer = 0 To Me.m_T.ColumnCount - 1
             col = New Column(Me.m_Columns)
             col.m_Index = i
@@ -1009,6 +1010,7 @@ Partial Public Class Table
         m_SortIndices = New SortIndexes(Me)
         m_T.Columns = New ColumnStructure() {} 'This was done directly in m_T declaration but its forbidden in vb.net 2005
         m_T.SortFields = New SortkeyStructure() {} 'This was done directly in m_T declaration but its forbidden in vb.net 2005
+        m_T.CurrentRowIndex = -1
         Me.ClearIndex()
     End Sub
 
