@@ -1600,13 +1600,15 @@ Public Class DBScript
 					While ixSearch >= 0 AndAlso ixSearch + 1 < stm.Length AndAlso stm.Chars(ixSearch + 1) = "'"c
 						ixSearch = stm.IndexOf("'"c, ixSearch + 2)
 					End While
+					If ixSearch < 0 Then Return -1
+					ixSearch += 1
 				Else
 					Dim i As Int32 = specialChars.IndexOf(c)
 					If i < specialChars.Length \ 2 Then
 						Dim t As Char = charsToFind(charsToFind.GetUpperBound(0) - i)
 						brackets(bOpen) = t
 						bOpen += 1
-					ElseIf brackets(bOpen) = c Then
+					ElseIf bOpen = 1 OrElse brackets(bOpen - 1) = c Then
 						bOpen -= 1
 					Else
 						Return -1
