@@ -140,6 +140,7 @@ Namespace SystemSolution
 
         Protected Overrides Sub OnInit()
             MyBase.OnInit()
+            m_BOID = 0
             m_ID_Keys.Clear()
             m_GUID_Keys.Clear()
             m_Guid_Patch.Clear()
