@@ -510,9 +510,8 @@ Namespace Tools
                                     m_T.TranslateColumn(.Children(X), RowIndex, RowIndex)
                                 Next
                             End If
-                            ' Unlike SetValue, this raises the event with the base row index and
-                            ' the source table's column index.
-                            If m_RaiseValueChanged Then RaiseEvent Changed(RowIndex, ColIndex)
+                            ' Unlike SetValue, this raises the event with the base row index.
+                            If m_RaiseValueChanged Then RaiseEvent Changed(RowIndex, LocalColIndex)
                         End With
                     End If
                 Next
