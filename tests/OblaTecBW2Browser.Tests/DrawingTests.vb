@@ -13,6 +13,7 @@ Public Class DrawingTests
             d.StartSession(g, New Point(0, 0), New Size(100, 50))
             d.EndSession()
             g.FillRectangle(Brushes.Black, 0, 0, 10, 10)
+            Assert.Equal(Color.Black.ToArgb(), bmp.GetPixel(5, 5).ToArgb())
         End Using
     End Sub
 End Class
