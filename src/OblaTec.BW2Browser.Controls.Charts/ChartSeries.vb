@@ -667,7 +667,7 @@ Public Class ChartSeries
             For Each mycolumn In m_ColValueAxis
                 If mycolumn.InternalName.Equals(InternalName) Then Exit Sub
             Next
-            Dim column As New Column(Column.ColumnType.CategoryAxis, CaptionName, InternalName, TranslatedName, TranslatedFormat)
+            Dim column As New Column(Column.ColumnType.ValueAxis, CaptionName, InternalName, TranslatedName, TranslatedFormat)
             column.TranslatedFormat = TranslatedFormat
 
             If Not TranslatedName.Equals("") Then
@@ -1385,7 +1385,7 @@ Public Class ChartSeries
             If m_SerieLegend.Count > 0 Then CountLeg = m_SerieLegend.Count - 1
             For j As Integer = 0 To CountLeg
                 Dim LegendValue As String = ""
-                If CountLeg > 0 Then LegendValue = m_SerieLegend.GetLegend(j).Value.ToString
+                If m_SerieLegend.Count > 0 Then LegendValue = m_SerieLegend.GetLegend(j).Value.ToString
                 'List contiene los Indices
                 Dim List As ArrayList = GetRowIndexByLegend(LegendValue, False)
                 Dim MonthArray(11) As Double
@@ -1430,13 +1430,13 @@ Public Class ChartSeries
             Dim CountLeg As Integer = 0
             If m_SerieLegend.Count > 0 Then CountLeg = m_SerieLegend.Count - 1
             ' Each k is one ring of the donut, holding month k + 1 of SelectedYear.
-            For k As Integer = 0 To 12
+            For k As Integer = 0 To 11
                 Dim MonthArray(CountLeg) As Double
                 Dim SumValueAtCategory As Double = 0
                 Dim DateValue As DateTime
                 For j As Integer = 0 To CountLeg
                     Dim LegendValue As String = ""
-                    If CountLeg > 0 Then LegendValue = m_SerieLegend.GetLegend(j).Value.ToString
+                    If m_SerieLegend.Count > 0 Then LegendValue = m_SerieLegend.GetLegend(j).Value.ToString
                     Dim ListIndex As ArrayList = GetRowIndexByLegend(LegendValue, False)
                     MonthArray(j) = 0
                     For Each i As Integer In ListIndex
@@ -1670,7 +1670,7 @@ Public Class ChartSeries
 
         ''' <summary>
         ''' Returns the drawn bar width, four spacing units, for a node of the given length. A
-        ''' serie whose legend is empty has LenLeg 0, so the divisor becomes 1. Types other than
+        ''' serie whose legend is empty counts as one legend. Types other than
         ''' Bar and StackedBar return 0.
         ''' </summary>
         Public Function CalculateExternalSerieWidth(XAxisNodeLen As Single) As Single
@@ -1678,7 +1678,7 @@ Public Class ChartSeries
             Select Case m_Type
                 Case ChartRender.ChartType.Bar
                     Dim LenLeg As Integer = 1
-                    If m_SerieLegend IsNot Nothing Then LenLeg = m_SerieLegend.Count
+                    If m_SerieLegend IsNot Nothing AndAlso m_SerieLegend.Count > 0 Then LenLeg = m_SerieLegend.Count
                     SerieSpace = XAxisNodeLen / (4 * LenLeg + LenLeg + 1)
 
                 Case ChartRender.ChartType.StackedBar
