@@ -50,7 +50,7 @@ Public Structure ServerEvent
         w.Write(ServerEvent_Source_ID)
         w.Write(ServerEvent_Destination_ID)
         w.Write(ServerEvent_Date.Ticks)
-        w.Write(ServerEvent_Filter_Text)
+        w.Write(If(ServerEvent_Filter_Text, [String].Empty))
         w.Write(ServerEvent_Session_ID)
         If ServerEvent_Data Is Nothing Then
             w.Write([String].Empty)
