@@ -32,7 +32,7 @@ Public Class Converter
             ' Any other type, numbers and dates included, reads back as its string. Nothing throws
             ' here at o.ToString.
             bw.Write(CType(DataTypeEnum.tString, Byte))
-            bw.Write(o.ToString())
+            bw.Write(If(o Is Nothing, String.Empty, o.ToString()))
         End If
     End Sub
 
