@@ -195,6 +195,36 @@ Public Class ChartTests
         ' is the outer sort here.
         Assert.Equal({10, 12}, Enumerable.Range(0, 2).Select(Function(i) CInt(CType(axis(i).Value, ArrayList)(0))).ToArray())
     End Sub
+
+    ''' <summary>
+    ''' A pie or donut on the year scale whose only legend is "North": January's 10 and March's
+    ''' 30 are its slices, and the donut has a ring for each of the twelve months, no more.
+    ''' </summary>
+    <Theory>
+    <InlineData(ChartRender.ChartType.Pie)>
+    <InlineData(ChartRender.ChartType.Donut)>
+    Public Sub AYearScaleWithOneLegendSumsItsMonths(type As ChartRender.ChartType)
+        Dim t As New OblaTec.BW2Browser.Tools.Table()
+        t.Columns.Add("Day", OblaTec.BW2Global.DataTypeEnum.tDate)
+        t.Columns.Add("Region", OblaTec.BW2Global.DataTypeEnum.tString)
+        t.Columns.Add("Amount", OblaTec.BW2Global.DataTypeEnum.tDouble)
+        t.Rows.Add(3)
+        For Each r() As Object In {({0, #1/5/2024#, 4.0}), ({1, #1/20/2024#, 6.0}), ({2, #3/2/2024#, 30.0})}
+            t.SetValue(CInt(r(0)), "Day", r(1)) : t.SetValue(CInt(r(0)), "Region", "North") : t.SetValue(CInt(r(0)), "Amount", r(2))
+        Next
+        Dim serie As New ChartSeries.Serie("s")
+        serie.Type = type
+        serie.DataTable = t
+        serie.AddColumnCategoryAxis("Day", "Day")
+        serie.AddColumnValueAxis("Region", "Region")
+        serie.AddColumnData("Amount", "Amount")
+        serie.InitLegends()
+
+        serie.CreateNodesTimeScale(Nothing, ChartAxes.AxisXType.Year, #6/1/2024#, New ChartAxes.Axis(ChartAxes.AxisType.AxisX, type))
+
+        Assert.Equal({"0=10", "2=30"}, serie.Nodes.Where(Function(n) CDbl(n.Value) <> 0).Select(Function(n) n.CategoryIndex & "=" & CDbl(n.Value)).ToArray())
+        Assert.True(serie.Nodes.All(Function(n) n.CategoryIndex < 12))
+    End Sub
 End Class
 
 Public Class ChartControlTests
