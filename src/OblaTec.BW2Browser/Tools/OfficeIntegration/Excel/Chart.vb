@@ -118,7 +118,7 @@ Namespace Tools.OfficeIntegration.Excel
                 End If
             End Sub
         End Class
-        ' Task 7162: Excel axis check for bar / column chart 
+        ' Excel axis check for bar / column chart 
         Public Class Axis
             Private m_XLAxis As Object
             Friend Sub New(ByVal Axis As Object)
