@@ -23,7 +23,7 @@ Partial Public Class TreeGrid
 #Region "Delete specifics "
 
     Private Sub DeleteItem(interactive As IInteractive, ByVal ID As Long, ByVal boi As Infos.BusinessObjectInfo, ByVal aci As OblaTec.BW2Browser.BusinessObjects.ActionCallerInfo)
-        'LOCL-2312 : Protection against cyclic data
+        'Protection against cyclic data
         Try
             ' IDs enter this list only after Portal.DeleteItem returns. A cyclic hierarchy
             ' therefore deletes each record once, while a record whose deletion threw can be tried

@@ -15,7 +15,7 @@ Public Class JobEngine
     Private Shared sm_htJobInfos As New Hashtable
 
     ''' <summary>
-    ''' PJC-37641 Adds job via DBScript to JobEngine
+    ''' Adds job via DBScript to JobEngine
     ''' </summary>
     ''' <param name="dbs">DBScript instance were to add job</param>
     ''' <param name="jobcode">Job code</param>
