@@ -166,7 +166,7 @@ Namespace BusinessObjects
             End If
 
             ''''''''''''''''''''''''''''''''''''''''''''''
-            ' FB D0147, D0872 Subquery more performant in SQL 
+            ' Subquery more performant in SQL 
             ''''''''''''''''''''''''''''''''''''''''''''''
             If aBusinessObjectInfo IsNot Nothing Then
                 ' sBOInfos is reused here for the parts of the field name. The prefix is

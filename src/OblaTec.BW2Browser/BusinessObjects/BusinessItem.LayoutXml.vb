@@ -579,7 +579,6 @@ Namespace BusinessObjects
 
     End Sub
 
-    '>Feature51791
     ''' <summary>
     ''' This routine sets the correct multilanguage captions after the layout has been set from BusinessObjektInfo.BrowseLayout resp.. InputLayout.
     ''' </summary>

@@ -497,7 +497,7 @@ Namespace BusinessObjects
                 ' else and no language was asked for. Otherwise the first user language or the
                 ' given number is looked up, formatted to two digits, so 3 becomes "03".
                 If m_Portal.RealUser.ID = m_Portal.User.ID AndAlso LanguageNo = -1 Then
-                    'srp10939: For user security test: according to updating routine, on relogging unit of the realuser has to be set to the toplevel-unit. This stops test from working correctly.
+                    'For user security test: according to updating routine, on relogging unit of the realuser has to be set to the toplevel-unit. This stops test from working correctly.
                     Cap = m_Portal.m_TranslationCache.GetFieldCurrentCaption(Key, AssignedBusinessSolutionGUID)
                 Else
                     If LanguageNo = -1 Then

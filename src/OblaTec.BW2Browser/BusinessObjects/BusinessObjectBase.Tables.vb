@@ -348,7 +348,7 @@ Namespace BusinessObjects
             ' or less, so just opening the editor can change these property values.
             CheckCacheEnabled()
 
-            SetStreamsEnabled() 'DV 107638
+            SetStreamsEnabled()
 
 
             'CalculatedProperties

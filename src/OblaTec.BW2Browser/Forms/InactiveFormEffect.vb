@@ -117,7 +117,7 @@ Namespace Forms
 					' Hidden first so the overlay no longer covers the form when it is focused and
 					' the press is replayed.
 					Me.Hide()
-					' - ( APOP 4451974 ) Setting focus back to the original form will always leave the
+					' - Setting focus back to the original form will always leave the
 					'          application in a stable place.  This was not working unless the user
 					'          clicked on the form.  Here we want to return focus back to the form.
 					m_Form.Focus()
