@@ -32,8 +32,8 @@ Namespace BusinessObjects
             tBytes = 9
             tBinary = 10
             tArrayOfLong = 11
-            ' Attribute kinds that part 016 tells apart from tID (a characteristic, a person of one dimension):
-            ' both are the stored attribute data type 6 (characteristic/custom dimension) that 016's readers test.
+            ' Attribute kinds that OblaTec.BusinessSuite tells apart from tID (a characteristic, a person of one dimension):
+            ' both are the stored attribute data type 6 (characteristic/custom dimension) that its readers test.
             Characteristic = 6
             CompositeItem = 6
         End Enum

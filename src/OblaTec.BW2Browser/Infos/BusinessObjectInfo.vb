@@ -113,7 +113,7 @@ Public Class BusinessObjectInfo
         Databound
         ''' <summary>A dialog: its items are shown and filled in but never stored.</summary>
         Dialog
-        ' Object kinds that part 016 tests for.
+        ' Object kinds that OblaTec.BusinessSuite tests for.
         Message
         Folder
     End Enum
