@@ -128,11 +128,11 @@ Public Class FileServer
         If readBuffer Is Nothing Then
             Throw New System.IO.FileNotFoundException("File not found in DB", localPath)
         End If
-        Dim stop1 As DateTime = DateTime.Now
-        If start = stop1 Then
+        Dim stopTime As DateTime = DateTime.Now
+        If start = stopTime Then
             MLength = Me.MaxFilePartLength
         Else
-            Dim CurrentSpeed As Integer = CInt(readBuffer.Length / (stop1.Subtract(start)).TotalSeconds)
+            Dim CurrentSpeed As Integer = CInt(readBuffer.Length / (stopTime.Subtract(start)).TotalSeconds)
             If CurrentSpeed <= expectedSpeed Then
                 MLength = expectedSpeed
             ElseIf CurrentSpeed >= Me.MaxFilePartLength Then
@@ -157,11 +157,11 @@ Public Class FileServer
                     start = DateTime.Now
                     readBuffer = Me.GetDBDataPart(documentGUID, offset, MLength, len)
                     If readBuffer Is Nothing Then Throw New BW2Exception("invalid file")
-                    stop1 = DateTime.Now
-                    If start = stop1 Then
+                    stopTime = DateTime.Now
+                    If start = stopTime Then
                         MLength = Me.MaxFilePartLength
                     Else
-                        Dim CurrentSpeed As Integer = CInt(readBuffer.Length / (stop1.Subtract(start)).TotalSeconds)
+                        Dim CurrentSpeed As Integer = CInt(readBuffer.Length / (stopTime.Subtract(start)).TotalSeconds)
                         If CurrentSpeed <= expectedSpeed Then
                             MLength = expectedSpeed
                         ElseIf CurrentSpeed >= Me.MaxFilePartLength Then
@@ -202,7 +202,7 @@ Public Class FileServer
                 RaiseEvent MultiMessageProgress(0, theFile.Length)
                 Dim StartCount As Long = 0
                 Dim start As DateTime
-                Dim stop1 As DateTime
+                Dim stopTime As DateTime
                 Do While (StartCount < (theFile.Length))
                     If StartCount + MLength > theFile.Length Then
                         MLength = CInt(theFile.Length - StartCount)
@@ -217,11 +217,11 @@ Public Class FileServer
 
                     PutDBFilePart(documentGUID, type, CLng(StartCount), theFile.Length, readBuffer, IsAttachment, toDBS)
                     StartCount += ReadByteCount
-                    stop1 = DateTime.Now
-                    If start = stop1 Then
+                    stopTime = DateTime.Now
+                    If start = stopTime Then
                         MLength = Me.MaxFilePartLength
                     Else
-                        CurrentSpeed = CInt(readBuffer.Length / (stop1.Subtract(start)).TotalSeconds)
+                        CurrentSpeed = CInt(readBuffer.Length / (stopTime.Subtract(start)).TotalSeconds)
                         If CurrentSpeed <= expectedSpeed Then
                             MLength = expectedSpeed
                         ElseIf CurrentSpeed >= Me.MaxFilePartLength Then
