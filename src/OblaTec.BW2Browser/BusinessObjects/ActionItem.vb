@@ -594,8 +594,8 @@ Namespace BusinessObjects
                 Properties("RestrictionStyle").Value = CType(m_tb.GetValue("RestrictionStyle"), Int64)
 
                 'Specialized parameters
-                Dim tmp2() As String = Split(CType(m_tb.GetValue("Parameters"), String), ";")
-                Dim tmp3() As String
+                Dim parameterParts() As String = Split(CType(m_tb.GetValue("Parameters"), String), ";")
+                Dim nameValue() As String
 
                 Dim ActionType As ActionType = CByte(Properties("Type").Value)
                 Select Case ActionType
@@ -625,21 +625,21 @@ Namespace BusinessObjects
                             End With
                         End If
                         '2. Parameters
-                        For i As Integer = 0 To tmp2.GetUpperBound(0)
+                        For i As Integer = 0 To parameterParts.GetUpperBound(0)
                             ' Each part is split at "=". For example, "GUID=abc" sets CreateGUID
                             ' to "abc".
-                            tmp3 = Split(tmp2(i), "=")
-                            If String.Equals(tmp3(0).Trim, "GUID", StringComparison.InvariantCultureIgnoreCase) Then
-                                Properties("CreateGUID").Value = tmp3(1)
+                            nameValue = Split(parameterParts(i), "=")
+                            If String.Equals(nameValue(0).Trim, "GUID", StringComparison.InvariantCultureIgnoreCase) Then
+                                Properties("CreateGUID").Value = nameValue(1)
                             End If
                         Next i
 
                     Case ActionType.Method
                         '1. Parameters
-                        For i As Integer = 0 To tmp2.GetUpperBound(0)
-                            tmp3 = Split(tmp2(i), "=")
-                            If String.Equals(tmp3(0).Trim, "name", StringComparison.InvariantCultureIgnoreCase) Then
-                                Properties("Method").Value = tmp3(1)
+                        For i As Integer = 0 To parameterParts.GetUpperBound(0)
+                            nameValue = Split(parameterParts(i), "=")
+                            If String.Equals(nameValue(0).Trim, "name", StringComparison.InvariantCultureIgnoreCase) Then
+                                Properties("Method").Value = nameValue(1)
                             End If
                         Next i
                     Case ActionType.PropertyChange

@@ -696,13 +696,13 @@ Friend Class EditPropertyItem
   ''' with "; ". Example: "A,x;B,y" gives "A; B". An empty input gives "".
   ''' </summary>
   Private Sub SetPropDefSources(ByVal s As String)
-    Dim tmp() As String = Split(s, ";")
-    Dim tmp2(tmp.GetUpperBound(0)) As String
-    For i As Integer = 0 To tmp.GetUpperBound(0)
-      Dim tmp3() As String = Split(tmp(i), ",")
-      tmp2(i) = tmp3(0)
+    Dim entries() As String = Split(s, ";")
+    Dim sources(entries.GetUpperBound(0)) As String
+    For i As Integer = 0 To entries.GetUpperBound(0)
+      Dim entryParts() As String = Split(entries(i), ",")
+      sources(i) = entryParts(0)
     Next
-    Me.Properties("PropDefSource").Value = Join(tmp2, "; ")
+    Me.Properties("PropDefSource").Value = Join(sources, "; ")
   End Sub
 
   Private Function GetPropDefSources() As String

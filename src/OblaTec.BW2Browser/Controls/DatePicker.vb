@@ -2942,11 +2942,11 @@ Public Class DatePicker
                     ItemID = CLng(ContentTable.GetValue(j, rule.m_IDColumn))
                 End If
                 Dim iterStartDate As Date = Date.MinValue
-                Dim tmp As Object = ContentTable.GetValue(j, StartDateCol)
+                Dim startValue As Object = ContentTable.GetValue(j, StartDateCol)
 
                 ' Rows whose start value is not a date are skipped.
-                If IsDate(tmp) Then
-                    iterStartDate = CDate(tmp)
+                If IsDate(startValue) Then
+                    iterStartDate = CDate(startValue)
                 End If
 
                 If Date.Compare(iterStartDate, Date.MinValue) <> 0 Then
@@ -2954,9 +2954,9 @@ Public Class DatePicker
                         Me.SetItem(rule, ItemID, iterStartDate)
                     ElseIf ContentTable.Columns(EndDateCol) Then
                         Dim iterEndDate As Date = Date.MinValue
-                        Dim tmp2 As Object = ContentTable.GetValue(j, EndDateCol)
-                        If IsDate(tmp2) Then
-                            iterEndDate = CDate(tmp2)
+                        Dim endValue As Object = ContentTable.GetValue(j, EndDateCol)
+                        If IsDate(endValue) Then
+                            iterEndDate = CDate(endValue)
                         End If
 
                         If Date.Compare(iterEndDate, Date.MinValue) = 0 Then
