@@ -502,11 +502,11 @@ Namespace Forms
       ' A zero offset or AutoMove being off leaves every control in place.
       If offsetY = 0 OrElse Not m_AutoMove Then Exit Sub
 
-      Dim x0, y1 As Integer
+      Dim leftEdge, rightEdge As Integer
 
-      x0 = Me.Position.X
+      leftEdge = Me.Position.X
       ' The host's right edge.
-      y1 = Me.Position.X + Me.Size.Width
+      rightEdge = Me.Position.X + Me.Size.Width
 
       Dim p0 As Point = CType(Me.m_origPositions(Me.Name), Point)
 
@@ -518,7 +518,7 @@ Namespace Forms
           ' horizontally within its span.
           If p1.Y > p0.Y Then
             'first condition - by horizontal positions
-            If pc.Position.X >= x0 AndAlso pc.Position.X + pc.Size.Width <= y1 Then
+            If pc.Position.X >= leftEdge AndAlso pc.Position.X + pc.Size.Width <= rightEdge Then
               pc.Position = New Point(pc.Position.X, pc.Position.Y + offsetY)
             End If
           End If
