@@ -23,7 +23,7 @@ Namespace Forms
         ''' Runs on the UI thread every 500 ms, so closing happens up to half a second after
         ''' completion or timeout.
         ''' </summary>
-        Private Sub Timer1_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
+        Private Sub CloseTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs)
             Thread.MemoryBarrier()
             If DateTime.Now.Subtract(m_VisibleSince) > MaxVisibleTime Then
                 m_CloseForm = True
@@ -35,11 +35,11 @@ Namespace Forms
         ''' <summary>
         ''' The 15 seconds count from Load.
         ''' </summary>
-        Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Private Sub ModalForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
             m_VisibleSince = DateTime.Now
-            Timer1.Enabled = True
+            CloseTimer.Enabled = True
         End Sub
-        Private Sub Form1_Closing(ByVal sender As Object, ByVal e As CancelEventArgs) Handles MyBase.Closing
+        Private Sub ModalForm_Closing(ByVal sender As Object, ByVal e As CancelEventArgs) Handles MyBase.Closing
             ' Every close is cancelled until m_CloseForm is set.
             If Not m_CloseForm Then
                 e.Cancel = True

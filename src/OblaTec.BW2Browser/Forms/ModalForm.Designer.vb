@@ -20,29 +20,29 @@ Namespace Forms
         'NOTE: The following procedure is required by the Windows Form Designer
         'It can be modified using the Windows Form Designer.  
         'Do not modify it using the code editor.
-        Private Label1 As System.Windows.Forms.Label
-        Private Timer1 As System.Windows.Forms.Timer
+        Private WaitLabel As System.Windows.Forms.Label
+        Private CloseTimer As System.Windows.Forms.Timer
         Private Sub InitializeComponent()
             Me.components = New System.ComponentModel.Container
-            Me.Timer1 = New System.Windows.Forms.Timer(Me.components)
-            Me.Label1 = New System.Windows.Forms.Label
+            Me.CloseTimer = New System.Windows.Forms.Timer(Me.components)
+            Me.WaitLabel = New System.Windows.Forms.Label
             Me.SuspendLayout()
             '
-            'Timer1
+            'CloseTimer
             '
-            Me.Timer1.Interval = 500
-            Me.Timer1.Enabled = False
-            AddHandler Me.Timer1.Tick, New EventHandler(AddressOf Me.Timer1_Tick)
+            Me.CloseTimer.Interval = 500
+            Me.CloseTimer.Enabled = False
+            AddHandler Me.CloseTimer.Tick, New EventHandler(AddressOf Me.CloseTimer_Tick)
             '
-            'Label1
+            'WaitLabel
             '
-            Me.Label1.AutoSize = True
-            Me.Label1.Location = New System.Drawing.Point(13, 13)
+            Me.WaitLabel.AutoSize = True
+            Me.WaitLabel.Location = New System.Drawing.Point(13, 13)
             Dim please As LocalizableMessage = New LocalizableMessage("WaitForOperationToComplete", "Please, wait...")
-            Me.Label1.Name = "Label1"
-            Me.Label1.Text = LocalizableMessageTranslator.Translate(please)
-            Me.Label1.AutoSize = True
-            Me.Label1.TabIndex = 0
+            Me.WaitLabel.Name = "Label1"
+            Me.WaitLabel.Text = LocalizableMessageTranslator.Translate(please)
+            Me.WaitLabel.AutoSize = True
+            Me.WaitLabel.TabIndex = 0
             '
             'ModalForm
             '
@@ -50,7 +50,7 @@ Namespace Forms
             Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
             Me.AutoSize = True
             Me.ClientSize = New System.Drawing.Size(302, 39)
-            Me.Controls.Add(Me.Label1)
+            Me.Controls.Add(Me.WaitLabel)
             Me.Name = "Form1"
             Me.Text = String.Empty
             Me.ControlBox = False
