@@ -102,54 +102,54 @@ Public Class EditChartItem
     End Sub
 
     Private Function GetTransFormatList() As Tools.ListItems
-        Dim Return1 As New ListItems(False)
+        Dim entries As New ListItems(False)
 
         ' Key and display text are identical, so the stored value is exactly the text the user
         ' picks.
-        Return1.Add("Short", "Short")
-        Return1.Add("Medium", "Medium")
-        Return1.Add("Long", "Long")
-        Return Return1
+        entries.Add("Short", "Short")
+        entries.Add("Medium", "Medium")
+        entries.Add("Long", "Long")
+        Return entries
     End Function
 
     Private Function GetDateFormatList() As Tools.ListItems
-        Dim Return1 As New ListItems(False)
+        Dim entries As New ListItems(False)
 
         ' The empty first entry keeps a blank choice in the list.
-        Return1.Add("", "")
+        entries.Add("", "")
         ' Custom patterns sit next to the named formats; each is stored as the same text it shows.
-        Return1.Add("ddd dd.MM.yyyy", "ddd dd.MM.yyyy")
-        Return1.Add("ddd dd.MM.yyyy HH:mm", "ddd dd.MM.yyyy HH:mm")
-        Return1.Add("Short Date", "Short Date")
-        Return1.Add("Medium Date", "Medium Date")
-        Return1.Add("Long Date", "Long Date")
-        Return1.Add("General Date", "General Date")
-        Return1.Add("Short Time", "Short Time")
-        Return1.Add("Medium Time", "Medium Time")
-        Return1.Add("Long Time", "Long Time")
-        Return Return1
+        entries.Add("ddd dd.MM.yyyy", "ddd dd.MM.yyyy")
+        entries.Add("ddd dd.MM.yyyy HH:mm", "ddd dd.MM.yyyy HH:mm")
+        entries.Add("Short Date", "Short Date")
+        entries.Add("Medium Date", "Medium Date")
+        entries.Add("Long Date", "Long Date")
+        entries.Add("General Date", "General Date")
+        entries.Add("Short Time", "Short Time")
+        entries.Add("Medium Time", "Medium Time")
+        entries.Add("Long Time", "Long Time")
+        Return entries
     End Function
 
     Private Function GetStyleList() As Tools.ListItems
-        Dim Return1 As New ListItems(True)
+        Dim entries As New ListItems(True)
         ' The keys are literals and do not follow the enum's numeric values; only the display
         ' names come from Chart.Style.
-        Return1.Add(0, Chart.Style.Normal.ToString)
-        Return1.Add(1, Chart.Style.TimeScale.ToString)
-        Return Return1
+        entries.Add(0, Chart.Style.Normal.ToString)
+        entries.Add(1, Chart.Style.TimeScale.ToString)
+        Return entries
     End Function
 
     Private Function GetAxisTypeList() As Tools.ListItems
-        Dim Return1 As New ListItems(True)
+        Dim entries As New ListItems(True)
         ' Keys do not follow display order: the list shows Day, Week, WorkWeek, Month, Year with
         ' keys 2, 3, 6, 4, 5. Moving a line changes only the order shown, while changing a key
         ' changes the stored value.
-        Return1.Add(2, ChartAxes.Axis.X.Type.Day.ToString)
-        Return1.Add(3, ChartAxes.Axis.X.Type.Week.ToString)
-        Return1.Add(6, ChartAxes.Axis.X.Type.WorkWeek.ToString)
-        Return1.Add(4, ChartAxes.Axis.X.Type.Month.ToString)
-        Return1.Add(5, ChartAxes.Axis.X.Type.Year.ToString)
-        Return Return1
+        entries.Add(2, ChartAxes.Axis.X.Type.Day.ToString)
+        entries.Add(3, ChartAxes.Axis.X.Type.Week.ToString)
+        entries.Add(6, ChartAxes.Axis.X.Type.WorkWeek.ToString)
+        entries.Add(4, ChartAxes.Axis.X.Type.Month.ToString)
+        entries.Add(5, ChartAxes.Axis.X.Type.Year.ToString)
+        Return entries
     End Function
 
 End Class
