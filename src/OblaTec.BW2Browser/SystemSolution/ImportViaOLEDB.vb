@@ -285,14 +285,14 @@ Namespace SystemSolution
 
 
             ' m_BusinessObjectGuid must already be set by OnCreate or SetConfiguration.
-            Dim pi1 As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(m_BusinessObjectGuid)
+            Dim boi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(m_BusinessObjectGuid)
             Dim i As Integer
             Dim msg As String = ""
             Dim msgError As String = ""
             Dim mbs As MessageBoxStyle = MessageBoxStyle.Information
-            For i = 0 To pi1.PropertyInfos.Count - 1
-                If pi1.PropertyInfos(i).m_RequiresValue AndAlso Not m_propMap.ContainsKey(pi1.PropertyInfos(i).m_Name.ToLower(System.Globalization.CultureInfo.InvariantCulture)) Then
-                    msg &= "Warning: " & pi1.PropertyInfos(i).m_Name & " is required." & vbCrLf
+            For i = 0 To boi.PropertyInfos.Count - 1
+                If boi.PropertyInfos(i).m_RequiresValue AndAlso Not m_propMap.ContainsKey(boi.PropertyInfos(i).m_Name.ToLower(System.Globalization.CultureInfo.InvariantCulture)) Then
+                    msg &= "Warning: " & boi.PropertyInfos(i).m_Name & " is required." & vbCrLf
                     If mbs <> MessageBoxStyle.Critical Then
                         mbs = MessageBoxStyle.Exclamation
                     End If
@@ -556,7 +556,7 @@ Namespace SystemSolution
 
         Private Sub ProcessDataLine(ByVal lineno As Integer, ByVal data() As Object, ByVal dbs As DBScript)
             Try
-                Dim pi1 As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(m_BusinessObjectGuid)
+                Dim boi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(m_BusinessObjectGuid)
 
                 ' Placeholder names for ReplaceSQL are matched case-insensitively.
                 Dim colldata As Hashtable = Specialized.CollectionsUtil.CreateCaseInsensitiveHashtable() ' case insensitive keys
@@ -564,8 +564,8 @@ Namespace SystemSolution
                 Dim values() As Object = New Object(data.GetUpperBound(0)) {}
                 Dim propMapList As New ArrayList()
 
-                colldata.Add("Item_BOID", CStr(pi1.ID))
-                colldata.Add("Item_Guid", pi1.GUID)
+                colldata.Add("Item_BOID", CStr(boi.ID))
+                colldata.Add("Item_Guid", boi.GUID)
 
                 Dim loInt As Integer = -1
                 If m_LocalKeysSourceField <> "" Then
@@ -592,7 +592,7 @@ Namespace SystemSolution
                                 colldata("OriginalSource." & m_FileColumns(i)) = Replace(CStr(data(i)) & "", "'", "''")
 
                                 For Each pm As PropertyMapper In m_propMap.ItemArrayList(dp)
-                                    If pi1.PropertyInfos.KeyExists(pm.DestinationName) Then
+                                    If boi.PropertyInfos.KeyExists(pm.DestinationName) Then
                                         value = CStr(data(i)) & ""
                                         ' Only trailing blanks are removed; leading blanks stay
                                         ' part of the value.
@@ -609,7 +609,7 @@ Namespace SystemSolution
                                                 ' values(i) is passed ByRef and receives the typed
                                                 ' value. The return value is the SQL literal used
                                                 ' for the Source.<column> placeholder.
-                                                value = ValidateSQL(value, pi1.PropertyInfos(pm.DestinationName).m_DataType, values(i))
+                                                value = ValidateSQL(value, boi.PropertyInfos(pm.DestinationName).m_DataType, values(i))
                                             Else
                                                 value = Replace(value, "'", "''")
                                             End If
@@ -630,7 +630,7 @@ Namespace SystemSolution
                     Else ' this Property is not mapped from Source to Destination
                         ' With UseDirectMatches, a source column named exactly like a property of
                         ' the business object is imported without an explicit mapping.
-                        If m_useDirectMatches AndAlso pi1.PropertyInfos.KeyExists(m_FileColumns(i)) Then
+                        If m_useDirectMatches AndAlso boi.PropertyInfos.KeyExists(m_FileColumns(i)) Then
                             Dim pm As New PropertyMapper()
                             pm.SourceName = m_FileColumns(i)
                             pm.DestinationName = m_FileColumns(i)
@@ -638,7 +638,7 @@ Namespace SystemSolution
                             pm.DefaultValue = ""
                             m_propMap(pm.SourceName.ToLower(System.Globalization.CultureInfo.InvariantCulture)) = pm
                             value = Strings.RTrim(CStr(data(i)) & "")
-                            value = ValidateSQL(value, pi1.PropertyInfos(pm.DestinationName).m_DataType, values(i))
+                            value = ValidateSQL(value, boi.PropertyInfos(pm.DestinationName).m_DataType, values(i))
                             propMapList.Add(pm)
                         Else
                             value = Nothing '  not to be used...
@@ -690,7 +690,7 @@ Namespace SystemSolution
 
                     Dim bi1 As BusinessItem = Nothing
                     If Not m_bDummy Then
-                        bi1 = Me.CreateItem(pi1.GUID, True)
+                        bi1 = Me.CreateItem(boi.GUID, True)
                     End If
 
                     For Each pm As PropertyMapper In propMapList
@@ -705,11 +705,11 @@ Namespace SystemSolution
                         ' browsed business object type otherwise. It is reset for each mapper, so
                         ' TransformSQL and Default queries see the value for their own
                         ' destination.
-                        If pi1.PropertyInfos(pm.DestinationName).m_BrowseGUID = "" Then
+                        If boi.PropertyInfos(pm.DestinationName).m_BrowseGUID = "" Then
                             colldata("Destination.Item_BOID") = ""
                         Else
-                            Dim pi11 As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(pi1.PropertyInfos(pm.DestinationName).m_BrowseGUID)
-                            colldata("Destination.Item_BOID") = CStr(pi11.ID)
+                            Dim browseBoi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(boi.PropertyInfos(pm.DestinationName).m_BrowseGUID)
+                            colldata("Destination.Item_BOID") = CStr(browseBoi.ID)
                         End If
 
                         If pm.TransformSQL <> "" Then
@@ -781,7 +781,7 @@ Namespace SystemSolution
                                     Dim st As String = ReplaceSQL(pm.DefaultValue, False, colldata, False)
                                     ' The converted value comes back through the ByRef v; the SQL
                                     ' literal is not needed.
-                                    ValidateSQL(st, pi1.PropertyInfos(pm.DestinationName).m_DataType, v)
+                                    ValidateSQL(st, boi.PropertyInfos(pm.DestinationName).m_DataType, v)
                                 End If
                             End If
                         End If
@@ -899,11 +899,11 @@ Namespace SystemSolution
                                                               Next
 
 
-                                                              Dim pi1 As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(m_BusinessObjectGuid)
-                                                              For i = 0 To pi1.PropertyInfos.Count - 1
-                                                                  If pi1.PropertyInfos(i).m_RequiresValue Then
-                                                                      If Not m_propMap.ContainsKey(pi1.PropertyInfos(i).m_Name.ToLower(System.Globalization.CultureInfo.InvariantCulture)) Then
-                                                                          If m_useDirectMatches AndAlso m_FileColumnMap.ContainsKey(pi1.PropertyInfos(i).m_Name.ToLower(System.Globalization.CultureInfo.InvariantCulture)) Then
+                                                              Dim boi As BusinessObjectInfo = Portal.ConfigurationInfo.BusinessObjectInfos(m_BusinessObjectGuid)
+                                                              For i = 0 To boi.PropertyInfos.Count - 1
+                                                                  If boi.PropertyInfos(i).m_RequiresValue Then
+                                                                      If Not m_propMap.ContainsKey(boi.PropertyInfos(i).m_Name.ToLower(System.Globalization.CultureInfo.InvariantCulture)) Then
+                                                                          If m_useDirectMatches AndAlso m_FileColumnMap.ContainsKey(boi.PropertyInfos(i).m_Name.ToLower(System.Globalization.CultureInfo.InvariantCulture)) Then
                                                                               ' OK
                                                                           Else
                                                                           End If
@@ -915,8 +915,8 @@ Namespace SystemSolution
                                                               If m_LocalKeysSelect <> "" Then
                                                                   Dim dummy As Hashtable = Specialized.CollectionsUtil.CreateCaseInsensitiveHashtable()
 
-                                                                  dummy.Add("Item_BOID", CStr(pi1.ID))
-                                                                  dummy.Add("Item_Guid", pi1.GUID)
+                                                                  dummy.Add("Item_BOID", CStr(boi.ID))
+                                                                  dummy.Add("Item_Guid", boi.GUID)
 
                                                                   ' Item_BOID and Item_Guid are the only placeholders
                                                                   ' available to LocalSQL.
