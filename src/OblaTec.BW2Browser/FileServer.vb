@@ -215,7 +215,7 @@ Public Class FileServer
                         ReDim Preserve readBuffer(ReadByteCount - 1)
                     End If
 
-                    PutDBFilePart(documentGUID, type, CLng(StartCount), theFile.Length, readBuffer, IsAttachment, toDBS)
+                    PutDBFilePart(documentGUID, type, StartCount, theFile.Length, readBuffer, IsAttachment, toDBS)
                     StartCount += ReadByteCount
                     stopTime = DateTime.Now
                     If start = stopTime Then

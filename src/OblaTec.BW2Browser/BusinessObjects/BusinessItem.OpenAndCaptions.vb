@@ -216,7 +216,7 @@ Namespace BusinessObjects
                 End Try
 
                 ' A GUID that matches no item throws instead of returning Nothing.
-                If Not rs.HasData("BOGuid") Then Throw New PelriVexException("Unknown GUID for BO: " & CStr(GUID), "Unknown GUID for BO: " & CStr(GUID))
+                If Not rs.HasData("BOGuid") Then Throw New PelriVexException("Unknown GUID for BO: " & GUID, "Unknown GUID for BO: " & GUID)
 
                 bo_GUID = rs.GetValue("BOGuid", "Item_Guid").ToString
                 Dim bid As Long = CLng(rs.GetValue("BOGuid", "Item_ID"))

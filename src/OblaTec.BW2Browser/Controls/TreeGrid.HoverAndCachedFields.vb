@@ -42,7 +42,7 @@ Partial Public Class TreeGrid
         ' Row found:
         If Y > VisibleRow.m_Rect.Top AndAlso Y < VisibleRow.m_Rect.Bottom Then
           For ColIndex As Integer = 0 To m_VisibleColumnsHeaders.Count - 1
-            Dim VisibleColumn As TGHeaders.TGHeader = Me.m_VisibleColumnsHeaders.Item(CInt(ColIndex))
+            Dim VisibleColumn As TGHeaders.TGHeader = Me.m_VisibleColumnsHeaders.Item(ColIndex)
             ' To get the size:
             Dim ColSpan As Integer = Me.GetColumnWidth(VisibleColumn, VisibleRow)
             ' The hit test uses the width from GetColumnWidth rather than the header rectangle, so

@@ -322,7 +322,7 @@ Public Class ExtendedFormHost
             caption = CurrentCaption
             ' The business item's caption is used only when CurrentCaption is empty and the item
             ' is still open.
-            If CStr(caption) = "" AndAlso BusinessItem IsNot Nothing AndAlso Not BusinessItem.IsClosed Then
+            If caption = "" AndAlso BusinessItem IsNot Nothing AndAlso Not BusinessItem.IsClosed Then
                 caption = BusinessItem.GetCurrentCaption
             End If
         End If

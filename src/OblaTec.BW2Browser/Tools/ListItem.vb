@@ -307,7 +307,7 @@ Public Class ListItem
           tw.WriteAttributeString("Type", "0")
           tw.WriteAttributeString("CaptionKey", m_CurrentCaption)
           ' In VB a Nothing string equals "", so items without a picture get no Image attribute.
-          If PictureID <> "" Then tw.WriteAttributeString("Image", CStr(PictureID))
+          If PictureID <> "" Then tw.WriteAttributeString("Image", PictureID)
           tw.WriteEndElement()
       End Select
     End If

@@ -189,7 +189,7 @@ Namespace Tools
           Case BW2Global.DataTypeEnum.tByte
             Column.Storage.Bytes(StorageIndex) = Value
           Case BW2Global.DataTypeEnum.tByteArray
-            Column.Storage.ByteArrays(StorageIndex) = TextConverter.TextToByteArray(CStr(Value))
+            Column.Storage.ByteArrays(StorageIndex) = TextConverter.TextToByteArray(Value)
           Case BW2Global.DataTypeEnum.tDate
             Column.Storage.Dates(StorageIndex) = Value
           Case BW2Global.DataTypeEnum.tDecimal
