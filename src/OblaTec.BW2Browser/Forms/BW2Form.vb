@@ -626,7 +626,7 @@ Partial Public Class BW2Form
             End If
 
             ' A close that happens while the item is hiding skips the save and close steps.
-            If Not m_ControlDataProvider Is Nothing AndAlso Not m_ControlDataProvider.Host Is Nothing AndAlso Not CType(m_BusinessItem, BusinessItem).m_Hiding Then
+            If Not m_ControlDataProvider Is Nothing AndAlso Not m_ControlDataProvider.Host Is Nothing AndAlso Not m_BusinessItem.m_Hiding Then
                 ' e.Cancel has an effect only if ExecuteAsInteractive runs this delegate before
                 ' the Closing handler returns, because Cancel is read after all handlers finish.
                 m_BusinessItem.ExecuteAsInteractive(Sub(interactive As IInteractive)

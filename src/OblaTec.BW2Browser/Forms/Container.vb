@@ -689,7 +689,7 @@ Namespace Forms
             ' The check starts from the parent's protection level. Root containers start from
             ' ReadWrite.
             If TypeOf (m_Parent) Is Container Then
-                plvl = DirectCast(m_Parent, Container).m_Protector.ProtectionLevel
+                plvl = m_Parent.m_Protector.ProtectionLevel
             End If
             m_Protector.CheckProtected(plvl)
             If m_Protector.IsProtected Then

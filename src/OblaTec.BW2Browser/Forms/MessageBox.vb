@@ -69,7 +69,7 @@ Namespace Forms
             m_Container = New ControlContainer(m_PicContainer, Nothing, m_BItem.Application)
             m_Host = New FormHost(m_Container, m_BItem)
 
-            AddHandler CType(m_Container, ControlContainer).ControlEvent, AddressOf ButtonEventHandler
+            AddHandler m_Container.ControlEvent, AddressOf ButtonEventHandler
 
             Me.CreateControl()
 
