@@ -327,8 +327,7 @@ Public Class SimpleToolBar
         If m_RowCount < 1 Then
             m_RowCount = 1
         End If
-        Dim TotalWidth = m_RowCount * (m_RowSize + m_DistBetweenRows) - m_DistBetweenRows + m_UpperBorder + m_LowerBorder
-        Return TotalWidth
+        Return m_RowCount * (m_RowSize + m_DistBetweenRows) - m_DistBetweenRows + m_UpperBorder + m_LowerBorder
     End Function
 
     Private Function CountRows(Width As Integer) As Integer
