@@ -350,9 +350,8 @@ Namespace Infos.Tooltip
           dbScript.AddSelect(kvp.Key, kvp.Value)
         End If
       Next kvp
-      Dim result = dbScript.Execute()
 
-      Return result
+      Return dbScript.Execute()
     End Function
 
     ''' <summary>
