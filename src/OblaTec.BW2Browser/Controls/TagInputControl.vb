@@ -1081,7 +1081,7 @@ Namespace Controls
             Dim tagState As ControlState
             Dim hoverButton As Boolean
             Dim readonlyState As Boolean = Me.ReadOnly
-            Dim state As ControlState = CType(0, ControlState)
+            Dim state As ControlState = ControlState.Normal
             If Not Enabled Then
                 state = state Or ControlState.Disabled
             End If
@@ -1116,7 +1116,7 @@ Namespace Controls
                 Dim inputVisible As Boolean
                 For i As Integer = 0 To m_TagMetric.GetUpperBound(0)
                     If m_TagMetric(i).nrLine > m_FirstVisibleLine Then
-                        tagState = CType(0, ControlState)
+                        tagState = ControlState.Normal
                         hoverButton = False
                         If Not m_HoverTag Is Nothing AndAlso m_Tags(i).Equals(m_HoverTag) Then
                             tagState = ControlState.Hover
@@ -1150,18 +1150,18 @@ Namespace Controls
                 End If
                 If m_SupportedBusinessObjectsGUID.Count > 0 Then
                     If inputVisible AndAlso m_ShowSupportObjects Then
-                        Me.Skin.ControlSkin.DrawTagBorder(Draw, m_SupportObjectRect, CType(0, ControlState))
+                        Me.Skin.ControlSkin.DrawTagBorder(Draw, m_SupportObjectRect, ControlState.Normal)
                         Dim index As Integer = m_SupportedBusinessObjectsGUID.IndexOf(m_SelectedSupportedObjectGUID)
                         If index <> -1 Then
                             Dim imageKey As String = m_SupportedBusinessObjects(index).Keys
-                            Me.Skin.ControlSkin.DrawImage(Draw, New Rectangle(m_SupportObjectRect.X + 2, m_SupportObjectRect.Y, m_SupportObjectRect.Width - 10, m_SupportObjectRect.Height), imageKey, CType(0, ControlState), New IconInfo(IconAlignment.Center, IconAlignment.Center))
+                            Me.Skin.ControlSkin.DrawImage(Draw, New Rectangle(m_SupportObjectRect.X + 2, m_SupportObjectRect.Y, m_SupportObjectRect.Width - 10, m_SupportObjectRect.Height), imageKey, ControlState.Normal, New IconInfo(IconAlignment.Center, IconAlignment.Center))
                         End If
                         Me.Skin.ControlSkin.DrawImage(Draw, New Rectangle(m_SupportObjectRect.Right - 10, m_SupportObjectRect.Top, 10, m_SupportObjectRect.Height), "DropDownToolBarButton", state, New IconInfo(IconAlignment.Left, IconAlignment.Center))
                     End If
                 End If
                 If Not String.IsNullOrEmpty(m_InputText) AndAlso m_Input Is Nothing Then
                     If inputVisible Then
-                        Me.Skin.ControlSkin.DrawText(Draw, New Rectangle(m_TextRect.X + m_LeftInputOffset, m_TextRect.Y, m_TextRect.Width, m_TextRect.Height), m_InputText, CType(0, ControlState), New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter))
+                        Me.Skin.ControlSkin.DrawText(Draw, New Rectangle(m_TextRect.X + m_LeftInputOffset, m_TextRect.Y, m_TextRect.Width, m_TextRect.Height), m_InputText, ControlState.Normal, New TextRenderInfo(Global.OblaTec.BW2Browser.Skin.TextAlignment.Left, Global.OblaTec.BW2Browser.Skin.TextAlignment.Center, StringTrimming.EllipsisCharacter))
                     End If
                 End If
                 If Not m_Input Is Nothing AndAlso m_Input.Visible Then
@@ -2657,7 +2657,7 @@ Namespace Controls
 
                 For i As Integer = 0 To m_Tags.Count - 1
                     m_TagMetric(i).tag = m_Tags(i)
-                    Dim skinState As ControlState = CType(0, ControlState)
+                    Dim skinState As ControlState = ControlState.Normal
                     Dim hasRemarks As Boolean = False
                     If Not String.IsNullOrEmpty(m_Tags(i).Remarks()) Then
                         hasRemarks = True

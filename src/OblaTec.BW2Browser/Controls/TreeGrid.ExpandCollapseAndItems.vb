@@ -464,7 +464,7 @@ Partial Public Class TreeGrid
                                     ' The number is read from the current row's cell in this
                                     ' column, not from Value, which holds the item ID here.
                                     Dim PhoneNumber As String = CStr(m_Table.GetValue(CRow, ColumnHeader.m_FieldIndex))
-                                    Me.Container.BusinessItem.OpenItem(ID, itemBOID, CType(1, BusinessObjects.BusinessItem.OpenStyle))
+                                    Me.Container.BusinessItem.OpenItem(ID, itemBOID, BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly)
                                     Me.Application.TelephoneHandler.CreateOutgoingCall(PhoneNumber)
                                     Exit Sub
                                 Case PropertyInfo.ContentType.ctWebsite
@@ -558,7 +558,7 @@ Partial Public Class TreeGrid
                                     If PInfo.m_Name = Column Then
                                         Select Case PInfo.m_ContentType
                                             Case PropertyInfo.ContentType.ctPhoneNumber, PropertyInfo.ContentType.ctCellPhone
-                                                Me.Container.BusinessItem.OpenItem(ID, itemBOID, CType(1, BusinessObjects.BusinessItem.OpenStyle))
+                                                Me.Container.BusinessItem.OpenItem(ID, itemBOID, BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly)
                                                 Me.Application.TelephoneHandler.CreateOutgoingCall(Value)
                                                 Exit Sub
                                         End Select

@@ -176,7 +176,7 @@ Namespace Forms
             Me.m_BIToolTip.AutoPopDelay = 0
             Me.m_BIToolTip.ReshowDelay = 400
             Me.m_BIToolTip.Padding = New System.Windows.Forms.Padding(4)
-            Me.m_BIToolTip.Anchor = CType(3, TooltipComponent.AnchorStyle)
+            Me.m_BIToolTip.Anchor = TooltipComponent.AnchorStyle.Right
         End Sub
 
         ''' <summary>
