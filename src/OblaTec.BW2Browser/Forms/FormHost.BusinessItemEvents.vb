@@ -89,7 +89,7 @@ Namespace Forms
             Try
                 PageControlCount.Clear()
                 PageControls.Clear()
-                If m_Style <> 9 Then Return
+                If m_Style <> FormHostStyle.Chain Then Return
                 Dim controls As Control()
                 controls = GetControls()
                 For Each control As Control In controls
@@ -321,7 +321,7 @@ Namespace Forms
 
                     ' Style 2 splits with the horizontal splitter and style 3 with the vertical
                     ' one.
-                    If m_Style = 2 Then
+                    If m_Style = FormHostStyle.HorizontalDualBox Then
                         m_VerticalSplitter.Visible = False
                         m_HorizontalSplitter.Visible = True
                     Else
@@ -348,7 +348,7 @@ Namespace Forms
                     End Try
             End Select
 
-            If m_Style = 9 Then
+            If m_Style = FormHostStyle.Chain Then
                 m_ChainContainers = New Containers(m_Inner, Me, Me.Application)
                 m_ChainContainers.SetEditmode(m_Editmode)
             Else
@@ -437,7 +437,7 @@ Namespace Forms
 
 #Region "Clear Containers, reset properties"
         Friend Sub Clear()
-            If m_Style = 9 Then
+            If m_Style = FormHostStyle.Chain Then
                 If m_ChainContainers IsNot Nothing Then
                     m_ChainContainers.Clear()
                 End If
@@ -625,7 +625,7 @@ Namespace Forms
                         End If
                     Next
 
-                    If m_Style <> 9 Then
+                    If m_Style <> FormHostStyle.Chain Then
                         If TypeOf Me.Container Is Container Then
                             DirectCast(Me.Container, Container).CheckVisibility()
                         End If
@@ -640,7 +640,7 @@ Namespace Forms
         Private Sub m_BusinessItem_FillToolBar(sender As BusinessItem) Handles m_BusinessItem.FillToolBar
             ' The navigator goes at toolbar position 0 only for style 9 with m_ShowNavigator set.
             ' Otherwise any existing navigator entry is removed.
-            If m_Style = 9 AndAlso m_ShowNavigator Then
+            If m_Style = FormHostStyle.Chain AndAlso m_ShowNavigator Then
                 Try
                     ToolBar.AddAtPosition(m_MyMenu("Navigator"), 0, False, 0)
                     UpdateNavigatorDisplay()

@@ -219,14 +219,14 @@ Namespace Forms
                     Case Infos.PatternInfo.PatternType.HierarchalContainer
                         ' Style 9 uses a single chain container. It is taken out of NotToSaves
                         ' before loading the pattern.
-                        Me.Style = 9
+                        Me.Style = FormHostStyle.Chain
                         Me.m_ChainContainers.Add()
                         Me.m_ChainContainers.NotToSaves.Remove(Me.m_ChainContainers.Item(0))
                         Me.m_ChainContainers.Item(0).LoadPattern(GUID)
 
                     Case Infos.PatternInfo.PatternType.SingleContainer
                         ' Style 1 loads the pattern into the first container and redraws it.
-                        Me.Style = 1
+                        Me.Style = FormHostStyle.SingleBox
                         Me.m_Containers(0).LoadPattern(GUID)
                         Me.m_Containers(0).Refresh()
 
@@ -299,7 +299,7 @@ Namespace Forms
             Else
                 Writer.Write(False)
 
-                If Me.m_Style = 9 Then 'Pattern is hierarchal
+                If Me.m_Style = FormHostStyle.Chain Then 'Pattern is hierarchal
                     Me.m_ChainContainers.GetLayoutStream(Writer)
                 ElseIf Me.m_Style > 0 AndAlso Me.m_Style < 9 Then
                     Dim a As Integer

@@ -77,7 +77,7 @@ Partial Public Class FormHost
     Public Sub SavePatterns()
         ' Style 9 keeps containers as a linked chain with children, so the flat m_Containers array
         ' is not used for it.
-        If m_Style = 9 Then
+        If m_Style = FormHostStyle.Chain Then
             Dim c As Container = m_ChainContainers.FirstContainer
             Do While c IsNot Nothing
                 SavePatternsRecursive(c)
@@ -166,12 +166,12 @@ Partial Public Class FormHost
             If Value = "Container" Then
                 ' hier moeten we letten sinds hij constant deze Value aan de main browsewindow zet
                 If TypeOf m_SelectedControl Is ExtendedFormHost Then
-                    If CType(m_SelectedControl, FormHost).Style = 9 Then
+                    If CType(m_SelectedControl, FormHost).Style = FormHostStyle.Chain Then
                         CType(m_SelectedControl, FormHost).Containers.Add()
                         Exit Property
                     End If
                 ElseIf TypeOf m_SelectedControl Is Container Then
-                    If CType(m_SelectedControl, Container).Host.Style = 9 Then
+                    If CType(m_SelectedControl, Container).Host.Style = FormHostStyle.Chain Then
                         CType(m_SelectedControl, Container).Containers.Add(CType(m_SelectedControl, Container))
                         Exit Property
                     End If
@@ -179,7 +179,7 @@ Partial Public Class FormHost
             ElseIf Value = "ChildContainer" Then
                 ' A child container is added only under a selected Container, and never when the
                 ' selection is a style-9 form host.
-                If Not (TypeOf m_SelectedControl Is ExtendedFormHost AndAlso CType(m_SelectedControl, ExtendedFormHost).Style = 9) Then
+                If Not (TypeOf m_SelectedControl Is ExtendedFormHost AndAlso CType(m_SelectedControl, ExtendedFormHost).Style = FormHostStyle.Chain) Then
                     If TypeOf m_SelectedControl Is Container Then
                         CType(m_SelectedControl, Container).Containers.AddChild(CType(m_SelectedControl, Container))
                         Exit Property

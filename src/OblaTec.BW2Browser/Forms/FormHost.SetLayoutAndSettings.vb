@@ -99,7 +99,7 @@ Namespace Forms
                 ' Style 9 reads one chained-container block. Styles 1 to 8 read one block per
                 ' array entry, in array order. Any other style reads no container data. The writer
                 ' must use the same order, or every later field is misread.
-                If m_Style = 9 Then
+                If m_Style = FormHostStyle.Chain Then
                     m_ChainContainers.SetLayoutStream(Reader)
                     m_ChainContainers.Arrange()
                 ElseIf m_Style > 0 AndAlso m_Style < 9 Then
@@ -236,7 +236,7 @@ Namespace Forms
             If m_ActionHistoryBarVisible Then
                 m_ActionHistoryBar.GetItems()
             End If
-            If m_Style = 9 Then
+            If m_Style = FormHostStyle.Chain Then
                 If Not m_MyMenu.KeyExists("Navigator") Then
                     m_MyMenu.Add("Navigator", "Navigator", "ContainerExpanded", "")
                 End If
@@ -401,7 +401,7 @@ Namespace Forms
 
                 ' Chained containers are walked in order, skipping collapsed ones. The search
                 ' stops at the first container that yields a candidate.
-                If m_Style = 9 Then
+                If m_Style = FormHostStyle.Chain Then
                     Dim nextContainer As Container = m_ChainContainers.GetFirstPossible
                     Dim IDX As Integer
                     Dim TabIndex As Integer = Integer.MaxValue
