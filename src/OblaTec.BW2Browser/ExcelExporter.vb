@@ -252,7 +252,7 @@ Public Class ExcelExporter
         Dim arr As New ArrayList
         For i As Integer = 0 To Columns.Count - 1
             Dim col As TGHeaders.TGHeader = Columns(i)
-            If col.m_PictureBehaviour = 0 OrElse col.m_PictureBehaviour = TreeGrid.PictureBehaviour.TrueFalse Then
+            If col.m_PictureBehaviour = TreeGrid.PictureBehaviour.none OrElse col.m_PictureBehaviour = TreeGrid.PictureBehaviour.TrueFalse Then
                 arr.Add(col)
             Else
                 If col.FieldName.EndsWith("Priority_Dimension_ID") OrElse col.FieldName.EndsWith("Flag_Dimension_ID") Then

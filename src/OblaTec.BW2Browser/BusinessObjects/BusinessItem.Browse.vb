@@ -690,7 +690,7 @@ Partial Public Class BusinessItem
     ' two apart.
     If res = 1 Then
       ' Type 0 is a single-select list, so only SelectedItem is returned.
-      If List.Type = 0 Then
+      If List.Type = ListItems.ListItemsType.SingleSelect Then
         If List.SelectedItem IsNot Nothing Then ai.Add(List.SelectedItem.Key)
       Else ' Multi
         For I As Integer = 0 To List.Count - 1

@@ -79,7 +79,7 @@ Namespace Controls
           For Each Control As FilterControl In m_FilterControls
             ' Controls without a value, those set to "all columns" and those of type 0 add
             ' nothing.
-            If Control.HasValue AndAlso Control.Field.ToLower(CultureInfo.InvariantCulture) <> "all columns" AndAlso Control.Type <> 0 Then
+            If Control.HasValue AndAlso Control.Field.ToLower(CultureInfo.InvariantCulture) <> "all columns" AndAlso Control.Type <> FilterControl.FilterType.Field Then
               ' A control with a BrowseGUID applies only when its value is nonzero. A non-numeric
               ' value makes CLng throw, which ends the loop.
               If (Control.BrowseGUID = "") OrElse (CLng(Control.Prop.Value) <> 0) Then

@@ -390,7 +390,7 @@ Friend Class ContentFormat
       Dim b As Brush = BackgroundFill.GetBrush(rect)
       draw.GetGraphics().FillRectangle(b, rect)
       ' Only brushes of a non-zero fill Type are released here.
-      If BackgroundFill.Type <> 0 Then b.Dispose() : b = Nothing
+      If BackgroundFill.Type <> FillFormat.FillType.Solid Then b.Dispose() : b = Nothing
     End If
   End Sub
   Public ReadOnly Property Font As FontFormat
