@@ -276,7 +276,7 @@ Public Class ExcelExporter
                 Dim c As Column = table.Columns.Column(l.m_TranslatedName)
                 ' The table column's data type is used unless m_SortAsDatatype names a different
                 ' type.
-                If l.m_SortAsDatatype = 0 OrElse l.m_SortAsDatatype = c.DataType Then
+                If l.m_SortAsDatatype = SortAsDataTypes.asNormal OrElse l.m_SortAsDatatype = c.DataType Then
                     dt = c.DataType
                 End If
             End If

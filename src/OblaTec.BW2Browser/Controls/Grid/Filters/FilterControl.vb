@@ -304,10 +304,10 @@ Friend Class FilterControl
 
     If Version > 15 Then
       m_Datatype = CType(reader.ReadInt32, FilterDatatypes)  '17
-      If m_Datatype = 0 Then
-        ' m_Type = 0 is FilterType.Field. SQL and field filters saved without a datatype fall back
+      If m_Datatype = FilterDatatypes.Empty Then
+        ' SQL and field filters saved without a datatype fall back
         ' to Text, while switch filters stay Empty.
-        If m_Type = FilterType.SQLStatement OrElse m_Type = 0 Then
+        If m_Type = FilterType.SQLStatement OrElse m_Type = FilterType.Field Then
           m_Datatype = FilterDatatypes.Text
         End If
 
