@@ -316,9 +316,9 @@ Partial Public Class BusinessObjectBase
                 Return
             End If
 
-            Dim x As New ActionInfos(l_boInfo)
+            Dim boActions As New ActionInfos(l_boInfo)
             ' The action table bytes are decoded into the type's action infos before export.
-            x.ReadFromBytes(m_tbActions.GetBytes())
+            boActions.ReadFromBytes(m_tbActions.GetBytes())
             Dim l_res As String = ""
             Using sw As New IO.StringWriter()
                 Using xw As New Xml.XmlTextWriter(sw)
@@ -332,7 +332,7 @@ Partial Public Class BusinessObjectBase
                     xw.WriteStartElement("ActionInfos")
                     Dim l_ec As New ExportContext
                     l_ec.Type = ExportContext.ExportType.Web
-                    x.ExportActionInfos(xw, l_ec)
+                    boActions.ExportActionInfos(xw, l_ec)
                     xw.WriteEndElement()
                     l_res = sw.ToString
                 End Using
