@@ -82,11 +82,10 @@ Public Class UserRegistryEntry
             Next
             Host.RefreshChildren()
             
-            Dim x As String = ct
             ' The property name is built from the content type, so ContentType must be one of the
             ' suffixes added in OnCreate. Setting it also triggers OnPropertyChanged, which writes
             ' the same value back to UserRegistryEntry_Value.
-            Properties("Runtime_" & x).Value = Properties("UserRegistryEntry_Value").Value
+            Properties("Runtime_" & ct).Value = Properties("UserRegistryEntry_Value").Value
 
         End If
     End Sub
