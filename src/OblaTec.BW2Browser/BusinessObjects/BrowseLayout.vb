@@ -384,8 +384,8 @@ Namespace BusinessObjects
         End Function
 
 
-        ' FB D0159, D0965 TableFilter used for Validation of Browse-Input
-        ' FB D0034, D0035, D0068,D0117 Find expression for every field that starts with "Find..". fill the corresponding find field
+        ' TableFilter used for Validation of Browse-Input
+        ' Find expression for every field that starts with "Find..". fill the corresponding find field
         Private Sub SetTableFilter(ByVal s As String, ByVal AllCols As String)
             ' s is the validation-rule table filter. AllCols fills the all-columns search only
             ' when the grid shows its search box, and "" clears it.
@@ -458,7 +458,6 @@ Namespace BusinessObjects
             Me.m_BackGroundEditItem = Me.OpenItem(Me.m_BrowseInfo.ID)
 
             ' if the host does not contain any controls then create topaz table
-            ' FB 2684 4.3.
             Dim hasControl As Boolean = False
             ' Only entries whose value is a Control count. Other named entries do not stop the
             ' default grid from being created.
@@ -469,7 +468,6 @@ Namespace BusinessObjects
                 End If
             Next
             If Not hasControl Then
-                '/FB 2684 4.3.
 
 
                 ' set the style of the host to "Single"
@@ -513,7 +511,6 @@ Namespace BusinessObjects
                         Exit For
                     End If
                 Next
-                '/FB 2684 4.3.
             End If
 
             Me.RaiseEnterEditmode()
@@ -573,7 +570,6 @@ Namespace BusinessObjects
 
         Protected Overrides Sub OnPropertyChanged(ByVal sender As BusinessProperty, ByVal OldValue As Object)
 
-            ' FB 15648
             Select Case sender.Name
                 ' Find Expression in TG set
                 Case "Runtime_BrowseForExpression"
@@ -826,7 +822,7 @@ Namespace BusinessObjects
             End If
         End Sub
 
-        ' FB D1383, D0177, D0822 Multi Select: as table
+        ' Multi Select: as table
         Private Sub FillTable(ByVal tb As Tools.Table)
             If tb Is Nothing Then
                 tb = New Tools.Table

@@ -10,7 +10,6 @@ Imports OblaTec.BW2Browser.Infos
 
 Namespace BusinessObjects
 
-    'FB 12914
     Public Class CustomBrowseItem
         Inherits BusinessItem
 

@@ -462,7 +462,6 @@ Namespace Controls
                                             'Als een timer is gestart en nog aan het aftellen is als ik op het knopje klik, geeft ik me niets van de timer aan en ShowBrowse meteen.
                                             'zo wordt er niet geprobeerd om de oude waarde daalijk te updaten naar de nieuwe. Dit gaat altijd fout als de nieuwe waarde ongeldig is.
 
-                                            'See RA_3091
                                             If m_Input IsNot Nothing AndAlso CType(m_Input, TextBox).Text <> m_TranslatedID AndAlso CType(m_Input, TextBox).Text.Trim = ("") Then
                                                 Dim NewValueFalse As Boolean = False
                                                 SetLeaveValue(NewValueFalse)
