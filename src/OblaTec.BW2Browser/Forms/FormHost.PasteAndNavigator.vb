@@ -182,7 +182,7 @@ Namespace Forms
         Public Property Editmode() As Boolean
             <DebuggerStepThrough()>
             Get
-                Return CBool(m_Editmode)
+                Return m_Editmode
             End Get
             Set(ByVal Value As Boolean)
                 SetEditmode(Value)
