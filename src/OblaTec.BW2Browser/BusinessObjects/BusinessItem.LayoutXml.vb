@@ -611,7 +611,7 @@ Namespace BusinessObjects
               ' LayoutTag(2) holds "CaptionControl:<key>" once converted, or is empty before that;
               ' any other tag leaves the key empty, so nothing is changed.
               If OldCaptionControlLayoutTag.StartsWith("CaptionControl:") Then
-                Old_PropertyName_or_CaptionKey = CStr(OldCaptionControlLayoutTag.Substring("CaptionControl:".Length))
+                Old_PropertyName_or_CaptionKey = OldCaptionControlLayoutTag.Substring("CaptionControl:".Length)
               ElseIf OldCaptionControlLayoutTag = "" Then
                 Old_PropertyName_or_CaptionKey = CStr(captionControl.PropertyName)
               End If
@@ -696,7 +696,7 @@ Namespace BusinessObjects
 
             New_PropertyName = ""
             If Old_PropertyName_or_CaptionKey.StartsWith("CaptionControl:") Then
-              Old_PropertyName_or_CaptionKey = CStr(Old_PropertyName_or_CaptionKey.Substring("CaptionControl:".Length))
+              Old_PropertyName_or_CaptionKey = Old_PropertyName_or_CaptionKey.Substring("CaptionControl:".Length)
               New_PropertyName = GetCustomizedCaptionName(Old_PropertyName_or_CaptionKey)
 
             ElseIf Old_PropertyName_or_CaptionKey = "" Then

@@ -422,10 +422,10 @@ Namespace Controls
                                         ' in a leap year the range ends on day 29. All other axis
                                         ' types cover a single day, so the begin and end are the
                                         ' same literal.
-                                        TimeBegin = "'" & IDate.Year & CStr(Format(IDate.Month, "00")) & "01" & "'"
-                                        TimeEnd = "'" & IDate.Year & CStr(Format(IDate.Month, "00")) & CStr(Format(Date.DaysInMonth(IDate.Year, IDate.Month), "00")) & "'"
+                                        TimeBegin = "'" & IDate.Year & Format(IDate.Month, "00") & "01" & "'"
+                                        TimeEnd = "'" & IDate.Year & Format(IDate.Month, "00") & Format(Date.DaysInMonth(IDate.Year, IDate.Month), "00") & "'"
                                     Case Else
-                                        TimeBegin = "'" & IDate.Year & CStr(Format(IDate.Month, "00")) & CStr(Format(IDate.Day, "00")) & "'"
+                                        TimeBegin = "'" & IDate.Year & Format(IDate.Month, "00") & Format(IDate.Day, "00") & "'"
                                         TimeEnd = TimeBegin
                                 End Select
                                 ' Both bounds are inclusive, and the values are compared as quoted
