@@ -567,7 +567,7 @@ Partial Public Class Portal
 				If needStepImages = True Then
 					sc.AddMark("Cleaning up Registry Values")
 					Try
-						Dim BOID_REGISTRYENTRIESBOID As Long = CLng(GetItemIDbyGUID("e4d0ec4a-a166-4b54-94c8-e66de76da9cf"))
+						Dim BOID_REGISTRYENTRIESBOID As Long = GetItemIDbyGUID("e4d0ec4a-a166-4b54-94c8-e66de76da9cf")
 						Dim sql As String = "SELECT UserRegistryEntry_ID FROM tbw2UserRegistryEntries" _
 						& " WHERE UserRegistryEntry_RegistryEntry_ID NOT IN" _
 						& " (SELECT RegistryEntry_ID FROM tbw2RegistryEntries)"

@@ -613,7 +613,7 @@ Namespace BusinessObjects
               If OldCaptionControlLayoutTag.StartsWith("CaptionControl:") Then
                 Old_PropertyName_or_CaptionKey = OldCaptionControlLayoutTag.Substring("CaptionControl:".Length)
               ElseIf OldCaptionControlLayoutTag = "" Then
-                Old_PropertyName_or_CaptionKey = CStr(captionControl.PropertyName)
+                Old_PropertyName_or_CaptionKey = captionControl.PropertyName
               End If
 
               ' Non-empty keeps the name, an empty string means a numbered caption not in

@@ -288,7 +288,7 @@ PostDrawBackground:
                     If Item.PictureKeyOverlay <> "" Then
                         Select Case Item.PictureKeyOverlay
                             Case Else
-                                Skin.ControlSkin.DrawImage(Draw, New Rectangle(0, 0, Size.Width - Width, Size.Height), CStr(Item.PictureKeyOverlay), State, New IconInfo(IconAlignment.Left, IconAlignment.Center))
+                                Skin.ControlSkin.DrawImage(Draw, New Rectangle(0, 0, Size.Width - Width, Size.Height), Item.PictureKeyOverlay, State, New IconInfo(IconAlignment.Left, IconAlignment.Center))
                         End Select
                     End If
                 Else
@@ -301,7 +301,7 @@ PostDrawBackground:
                     If Item.PictureKeyOverlay <> "" Then
                         Select Case Item.PictureKeyOverlay
                             Case Else
-                                Skin.ControlSkin.DrawImage(Draw, New Rectangle(0, 0, Size.Width - Width, Size.Height), CStr(Item.PictureKeyOverlay), State, New IconInfo(IconAlignment.Center, IconAlignment.Center))
+                                Skin.ControlSkin.DrawImage(Draw, New Rectangle(0, 0, Size.Width - Width, Size.Height), Item.PictureKeyOverlay, State, New IconInfo(IconAlignment.Center, IconAlignment.Center))
                         End Select
                     End If
                 End If
@@ -315,7 +315,7 @@ PostDrawBackground:
                 If Item.PictureKeyOverlay <> "" Then
                     Select Case Item.PictureKeyOverlay
                         Case Else
-                            Skin.ControlSkin.DrawImage(Draw, New Rectangle(0, 0, Size.Width - Width, Size.Height), CStr(Item.PictureKeyOverlay), State, New IconInfo(IconAlignment.Center, IconAlignment.Center))
+                            Skin.ControlSkin.DrawImage(Draw, New Rectangle(0, 0, Size.Width - Width, Size.Height), Item.PictureKeyOverlay, State, New IconInfo(IconAlignment.Center, IconAlignment.Center))
                     End Select
                 End If
             End If

@@ -259,7 +259,7 @@ Namespace Controls
                 'Op deze manier de "lokale" sorteerfunctie ondersteunnen.
                 For i As Integer = 0 To m_ColumnHeaders.Count - 1
                     With m_ColumnHeaders(i)
-                        .m_SortFromOrderBy = CBool(OrderByColumns.ContainsKey(.FieldName))
+                        .m_SortFromOrderBy = OrderByColumns.ContainsKey(.FieldName)
                     End With
                 Next
 

@@ -2642,7 +2642,7 @@ Namespace Forms
                     Else
                         ' The collapsed height is caption plus upper offset, plus the bottom
                         ' padding for a child.
-                        Dim i2 As Integer = If(Parent IsNot Nothing, CType(Skin.ControlSkin.GetContainerMeasurement().Padding.Bottom, Integer), 0)
+                        Dim i2 As Integer = If(Parent IsNot Nothing, Skin.ControlSkin.GetContainerMeasurement().Padding.Bottom, 0)
                         Box.Size = New Size(Box.Size.Width, m_CaptionHeight + m_UpperOffset + i2)
                         SetChildBoxVisible(False)
                         Chainarrange()

@@ -229,7 +229,7 @@ Friend Class Protector
             For i = 0 To m_Count - 1
                 Table.SetValue(i, "Role_Guid", m_Items(i).GUID)
                 Table.SetValue(i, "Access", m_Items(i).Access)
-                Table.SetValue(i, "SQLStatement", CStr(m_Items(i).Statement))
+                Table.SetValue(i, "SQLStatement", m_Items(i).Statement)
             Next
             Return Table
         End Function
