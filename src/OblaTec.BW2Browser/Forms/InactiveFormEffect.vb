@@ -53,7 +53,7 @@ Namespace Forms
 			Me.ShowInTaskbar = False
 			Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.None
 			Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
-			Me.Opacity = CDbl(m_Form.OpacityEffect)
+			Me.Opacity = m_Form.OpacityEffect
 		End Sub
 
 #End Region
