@@ -2611,14 +2611,14 @@ Namespace Forms
                 Return m_Expanded
             End Get
             Set(ByVal Value As Boolean)
-                Dim i As Boolean
+                Dim wasExpanded As Boolean
                 Dim c As Container
-                i = m_Expanded
+                wasExpanded = m_Expanded
                 ' With the expander hidden the user has no way to reopen the container, so it is
                 ' always kept expanded.
                 If m_HideExpander Then Value = True
                 m_Expanded = Value
-                If i <> m_Expanded Then
+                If wasExpanded <> m_Expanded Then
                     If m_Expanded Then
                         SetChildBoxVisible(True)
                         SetHeight()
