@@ -242,9 +242,9 @@ Partial Public Class Portal
                                     Dim ti As DatabaseTableInfo
                                     ti = ConfigurationInfo.GetTableInfo(pi.m_Table)
 
-                                    Dim isNull As String = "NULL"
+                                    Dim clearValue As String = "NULL"
                                     If Not pi.m_AllowNull Then
-                                        isNull = "0"
+                                        clearValue = "0"
                                     End If
                                     Dim basesql As String
 
@@ -254,7 +254,7 @@ Partial Public Class Portal
                                         ' to 0.
                                         basesql = "UPDATE " & pi.m_Table & " SET " & pi.m_Name & " = NULL WHERE " & pi.m_Name & " = (SELECT Item_Guid FROM tbw2Items WHERE Item_ID =" & id & ")"
                                     Else
-                                        basesql = "UPDATE " & pi.m_Table & " SET " & pi.m_Name & " = " & isNull & " WHERE " & pi.m_Name & " = " & id
+                                        basesql = "UPDATE " & pi.m_Table & " SET " & pi.m_Name & " = " & clearValue & " WHERE " & pi.m_Name & " = " & id
                                     End If
 
                                     Dim in2 As String = ""
