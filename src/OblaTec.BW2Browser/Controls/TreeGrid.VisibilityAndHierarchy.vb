@@ -168,10 +168,10 @@ Namespace Controls
         End Function
 
         Private Sub AssertColumnVisible(Column As TGHeaders.TGHeader)
-            Dim bIsVisible As Integer = 0
+            Dim scrollValue As Integer = 0
 
-            If Not Me.IsColumnVisible(Column, bIsVisible) Then
-                Me.m_ScrollH.Value += bIsVisible
+            If Not Me.IsColumnVisible(Column, scrollValue) Then
+                Me.m_ScrollH.Value += scrollValue
             End If
 
 
@@ -179,12 +179,12 @@ Namespace Controls
         End Sub
 
         Private Sub AssertCellVisible(Row As TGHeaders.TGHeader, Column As TGHeaders.TGHeader)
-            Dim bScrollRight As Integer = 0
-            Dim bScrollDown As Integer = 0
+            Dim scrollRight As Integer = 0
+            Dim scrollDown As Integer = 0
 
-            If Not Me.IsCellVisible(Row, Column, bScrollRight, bScrollDown) Then
-                Me.m_ScrollH.Value += bScrollRight
-                Me.m_ScrollV.Value += bScrollDown
+            If Not Me.IsCellVisible(Row, Column, scrollRight, scrollDown) Then
+                Me.m_ScrollH.Value += scrollRight
+                Me.m_ScrollV.Value += scrollDown
             End If
 
             Me.CheckScrollHorizontal()
