@@ -343,9 +343,9 @@ Namespace BusinessObjects
                     Dim mItem As CreateActionItem = CType(CreateItem("47e8e2c6-1b67-4f0c-944f-680ec4fdc93a", False), CreateActionItem)
                     ' The wizard needs this object's GUID and its action table before FillList
                     ' builds its list.
-                    CType(mItem, CreateActionItem).m_DestBrowseGUID = Me.GUID
-                    CType(mItem, CreateActionItem).m_tbActions = m_tbActions
-                    CType(mItem, CreateActionItem).FillList()
+                    mItem.m_DestBrowseGUID = Me.GUID
+                    mItem.m_tbActions = m_tbActions
+                    mItem.FillList()
                     mItem.ShowDialog()
 
                     ' The actions table is saved only when the wizard returns Button = 1. The
