@@ -520,8 +520,7 @@ Namespace Service
             DumpThread(m_mainThread)
             tsPortalService.TraceEvent(TraceEventType.Critical, 1000, "Killing the service process.")
             Try
-                Dim temp As System.Diagnostics.Process = System.Diagnostics.Process.GetCurrentProcess
-                temp.Kill()
+                System.Diagnostics.Process.GetCurrentProcess().Kill()
             Catch ex As Exception
                 tsPortalService.TraceEvent(TraceEventType.Critical, 1000, "Kill failed: {0}", ex.Message)
             End Try
