@@ -91,7 +91,7 @@ Public MustInherit Class CopyWizardBase
         Dim securityGroupValue As Boolean = False
         Dim SecurityPropName As String
 
-        'get the item security property to find if copied item should be visible for all - EDD-3056
+        'get the item security property to find if copied item should be visible for all
         For Each Prop As DictionaryEntry In TempITEM.Properties
           TheProp = DirectCast(Prop.Value, BusinessProperty)
           ' Only the first property ending in _ItemSecurityActive (case-insensitive) is used. The
@@ -100,7 +100,7 @@ Public MustInherit Class CopyWizardBase
           If TheProp.Name.EndsWith("_ItemSecurityActive", True, CultureInfo.InvariantCulture) Then
             securityGroupValue = CBool(TheProp.Value)
             SecurityPropName = TheProp.Name
-            'make sure copied item is not visible at all - EDD-3056
+            'make sure copied item is not visible at all
             TheProp.Value = False
             Exit For
           End If

@@ -74,7 +74,7 @@ Namespace Accounts
 			End If
 
 			Dim boSalesDepSlipNoReport = Me.Properties("Account_Sales_DepSlip_NoReport")
-			'AK-309 verhindern, dass Einzahlungsscheine auf "nicht ausgeben" gesetzt werden, wenn beim Kunden ein Standard-Report eingetragen wurde. Auf der Maske und in der VCA
+			'verhindern, dass Einzahlungsscheine auf "nicht ausgeben" gesetzt werden, wenn beim Kunden ein Standard-Report eingetragen wurde. Auf der Maske und in der VCA
 			If Me.ID <> 0 AndAlso boSalesDepSlipNoReport.HasChanged AndAlso boSalesDepSlipNoReport.ValueAsBoolean = True Then
 				Dim q = "SELECT TOP 1 1 FROM terpAccountsDocumentsSettings WHERE AccountDocumentSetting_Account_ID = " & CStr(Me.ID) & vbCrLf & "AND AccountDocumentSetting_DepSlip_Report_ID <> 0"
 				If CBool(Me.Portal.GetSQLValue(q)) Then
@@ -222,7 +222,7 @@ Namespace Accounts
 
 			End If
 
-			'#1299 synchronize geocoordinates if postal address was changed
+			'synchronize geocoordinates if postal address was changed
 			Dim anyAddressDataChanged = (Properties("Account_Street").HasChanged OrElse Properties("Account_City").HasChanged _
 				OrElse Properties("Account_Country_Dimension_ID").HasChanged OrElse Properties("Account_HouseNumber").HasChanged _
 				OrElse Properties("Account_PostalCode").HasChanged)
@@ -559,7 +559,7 @@ Namespace Accounts
 				"FROM terpCampaignTargets " & vbCrLf &
 				"WHERE CampaignTarget_Active = 1" & vbCrLf &
 				"AND CampaignTarget_Account_ID IN (" & String.Join(", ", aci.RelatedItemIDRange) & ")" & vbCrLf &
-				"AND CampaignTarget_SubscriptionStatus IN (" & CInt(Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetSubscriptionStatus.SubscriptionPending) & ", " & CInt(Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetSubscriptionStatus.Undefined) & ")"  'pending-status (AK-205)
+				"AND CampaignTarget_SubscriptionStatus IN (" & CInt(Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetSubscriptionStatus.SubscriptionPending) & ", " & CInt(Nortavex.Business.CRM.Projects.Campaigns.CampaignTargetSubscriptionStatus.Undefined) & ")"  'pending-status
 			Dim t = bo.Portal.GetTableNoCacheUpdate(q)
 			If t.RowCount > 0 Then
 

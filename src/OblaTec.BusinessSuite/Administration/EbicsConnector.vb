@@ -140,7 +140,7 @@ Namespace Administration
             MyBase.OnBeforeSave(Cancel)
             If connectorOpenMode <> EbicsConnectorOpenMode.WithoutPin Then
                 If connectorConfiguration Is Nothing Then
-                    'See BW-2860 The complete changes to the bank parameter were undone: define correct user name, or the password...
+                    'The complete changes to the bank parameter were undone: define correct user name, or the password...
                     Throw New Exception("Operation cancelled")
                 End If
 
@@ -179,7 +179,7 @@ Namespace Administration
             ' Only a mapping whose service name changed touches the sync-state rows. Unchanged
             ' mappings keep their rows and dates.
             If connectorOpenMode <> EbicsConnectorOpenMode.WithoutPin Then
-                ' BW-3795: clean asked times of removed order types
+                ' clean asked times of removed order types
                 Dim lAccountStatementTypesToInsert As New List(Of Byte)
                 Dim lAccountStatementTypesToDelete As New List(Of Byte)
 

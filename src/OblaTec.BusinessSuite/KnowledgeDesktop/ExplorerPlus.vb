@@ -769,7 +769,7 @@ Public Class ExplorerPlus
             Dim nHeight As Integer = Math.Max(FavoritesTG.GetCalculatedHeight, 50)
             BaseTG.Size = New System.Drawing.Size(BaseTG.Size.Width, BaseTG.Container.Height - BaseTG.Position.Y - nHeight - 5)
 
-            '2019-02-20  TFS248866  Favoriten im Knowledgedesktop Drag and Drop auch unter den Eintraegen
+            'Favoriten im Knowledgedesktop Drag and Drop auch unter den Eintraegen
             ' Dragging any explorer item on the favorites grid should be allowed althought the favorites grid can hold no child elements.
             ' SubGridPos is not longer valid in a dragdrop operation
             ' Unclear what it does (can be ignored)

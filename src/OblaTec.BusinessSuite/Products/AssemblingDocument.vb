@@ -61,7 +61,6 @@ Namespace Products
         End Sub
 
 #Region "_ff Function"
-        'Jira Ticket: M10-638
         Protected Overridable Sub SetAutoNumber()
             ' Numbering is assigned only to unsaved orders and is re-resolved when the company
             ' changes before the first save.
@@ -247,9 +246,6 @@ Namespace Products
         ''' <summary>
         ''' To generate missing required requisition notes
         ''' </summary>
-        ''' <remarks>
-        ''' Jira: 10613
-        ''' </remarks>
         <CallableAction(CallableActionMode.SharedAction)>
         Public Shared Sub GenerateRequisitionNotes(aci As ActionCallerInfo)
             ' An empty selection does nothing: no dialog, no query, no script.

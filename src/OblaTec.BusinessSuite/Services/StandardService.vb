@@ -196,7 +196,6 @@ Public Class StandardService
 
             If (sender.Name = "Service_DateStart") Then
                 'Frist start business event from propertys not to change date value
-                'Code modified from mantis issue 7012
                 Try
                     Dim tmpMinDate As Date = GetEditableAfterDate(Portal)
                     ' Date.MinValue means no lock applies (admins), so nothing is clamped.
@@ -572,7 +571,6 @@ Public Class StandardService
             ' Otherwise the unit price is Price divided by the units, rounded to the currency's
             ' decimal places. Example: 90 for 1.5 units is 60.
             Properties("Service_IsFlatrate").Value = False
-            'Rounding correct mantis: 3700
             Properties("Service_Prize").ManagedValue = Math.Round(PriceInfo.Price / CDec(PriceInfo.PricePerProductUnits), CInt(Nortavex.Business.CurrencyCalculatorFactory.Instance.GetCurrency(CurrencyID).DecimalPlaces))
         End If
 

@@ -147,14 +147,13 @@ WHERE ProductVariant_ID = {ProductVariantId}"
   Protected Overridable Sub UpdateAmount(Optional ByVal Prefix As String = "")
     If m_UpdateingAmount = True Then Return
 
-    Dim CompanyID As Int64 = CLng(Me.Parent.Properties("Project_Company_ID").Value) ' 5.2 #12141
+    Dim CompanyID As Int64 = CLng(Me.Parent.Properties("Project_Company_ID").Value)
 
     Try
       m_UpdateingAmount = True
 
       Dim CC = CurrencyCalculatorFactory.Instance
 
-      ' 5.1 #10934
       Dim NewCurrencyID As Int64 = CLng(Me.Properties("Budget_Currency_ID").Value)
       Dim NewCurrencyDecimalPlaces As Integer = CC.GetCompanyCurrency(CompanyID).DecimalPlaces
 

@@ -106,7 +106,7 @@ Namespace Financials.Debtors
                         Dim CurrencyIDs(0) As Long
                         Dim LanguageDimensionID As Integer = 0
                         Dim IsMandatorManagedCompany As Boolean = False
-                        ' old functionality was on a current site. Later it changed to company. Get current company from current site info ' UGL-4678
+                        ' old functionality was on a current site. Later it changed to company. Get current company from current site info
                         If KnowledgeDesktopUtils.CurrentCompanySelectorCache.Instance.Enabled Then
                             With KnowledgeDesktopUtils.CurrentCompanySelectorCache.Instance
                                 Dim currentCompanyID As Integer = .CurrentUserCompany

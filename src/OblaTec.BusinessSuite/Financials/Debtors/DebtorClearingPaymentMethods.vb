@@ -339,7 +339,7 @@ WHERE SalesDocument_ID IN ({0})", String.Join(",", parameters.DocumentIds)))
 			document.Properties("SalesDocument_Status_Dimension_ID").Value = DocumentBase.DocumentStatus.ID.Closed
 			document.Properties("SalesDocument_Edit_Status_Dimension_ID").Value = DocumentEditStatus.ID.Closed
 
-			' Issue 7065 - [Clearing Payments] Exchange rate difference
+			' Exchange rate difference
 			Dim exchangeRatepart As String = Nothing
 			Dim fieldExchangeRateAmount As String = Nothing
 

@@ -237,7 +237,7 @@ Namespace Financials.Documents
                         ' sign as Balance. In that case the base amounts ride on this pair.
                         ' Otherwise they get their own pair below.
                         If Balance Then
-                            isCredit = BalanceBCRateDiff AndAlso Math.Sign(BalanceBCRateDiff) = Math.Sign(Balance) ' case 24832: BalanceBCRateDiff was zero after applying of special conversation.
+                            isCredit = BalanceBCRateDiff AndAlso Math.Sign(BalanceBCRateDiff) = Math.Sign(Balance) ' BalanceBCRateDiff was zero after applying of special conversation.
 
                             Dim item As BusinessItem = CreateItem(Constants.Finance.Objects.AccountingEntryRateDifference.Guid, False)
                             item.Properties("FinancialDocumentItem_FinancialDocument_ID").Value = ID

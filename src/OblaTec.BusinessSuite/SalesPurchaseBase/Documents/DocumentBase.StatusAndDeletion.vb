@@ -572,7 +572,6 @@ WHERE {prefix}Document_ID IN ({String.Join(",", idsToCheck)})"
             txt &= Prefix & "Document_Edit_Status_Dimension_ID <> " & DocumentEditStatus.ID.Closed
             dbs.AddSQL(txt)
 
-            'BUG#2507
             If String.Equals(Prefix, "sales", StringComparison.InvariantCultureIgnoreCase) Then
 
                 'update quantities		

@@ -398,7 +398,7 @@ Namespace SalesPurchaseBase.Documents
 
             TryAddTextBlockToRemarks(info, emailItem)
 
-            If recipient IsNot Nothing Then ' the TextBlock placeholder replacement has overwritten the Account_ID information with the current person instead of the recipient therefore we are restoring it here. (SPB-6334)
+            If recipient IsNot Nothing Then ' the TextBlock placeholder replacement has overwritten the Account_ID information with the current person instead of the recipient therefore we are restoring it here.
                 emailItem.Properties("Activity_Account_ID").ManagedValue = info.Account_ID
                 emailItem.Properties("Activity_AccountContact_ID").ManagedValue = info.AccountContact_ID
                 emailItem.Properties("Activity_To").ManagedValue = recipient.EmailAddress

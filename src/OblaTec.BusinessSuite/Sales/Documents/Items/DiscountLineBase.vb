@@ -56,7 +56,7 @@ Namespace Sales.Documents.Items
 						' gives an Amount of -10.
 						discount = -CDec(Properties("SalesDocumentItem_Discount").Value)
 						' The rounded discount is not calculated here - it will be calculated
-						' when rows get merged. Also note the bug described in TER-3060.
+						' when rows get merged.
 
 						Dim calculator As ITaxCalculator = ContainerFactory.GetItem(Of ITaxCalculator)()
 						Dim taxCodeID As Long = Properties("SalesDocumentItem_Taxcode_ID").ValueAsInt64
@@ -149,7 +149,7 @@ Namespace Sales.Documents.Items
 				' Only update amounts expressed in different currencies if discount by percentage is not set.
 				' If the user changes the value of SalesDocumentItem_Discount in an existing row that is
 				' processing DiscountPercent, this code tries to change both Amounts and DiscountPercent
-				' and fails (on UpdateCurrencyAmount(.Properties("SalesDocumentItem_DiscountPercent"))), see TER-1473.
+				' and fails (on UpdateCurrencyAmount(.Properties("SalesDocumentItem_DiscountPercent"))).
 				UpdateCurrencyAmount(Properties("SalesDocumentItem_Amount"))
 				UpdateCurrencyAmount(Properties("SalesDocumentItem_AmountTax"))
 			End If

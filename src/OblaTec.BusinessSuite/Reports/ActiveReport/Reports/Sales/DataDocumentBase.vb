@@ -102,7 +102,6 @@ Namespace Reports.ActiveReport.Reports.Sales
                 TableMaster.SetValue(0, "RuntimeBillingAccount", billingAddress)
                 TableMaster.SetValue(0, "RuntimeSalutation", GetSalutation())
 
-                'Added because ModCHF-261
                 Dim companyTextLoader As New CompanyReportTextLoader(ReportEngine.Portal)
                 ' CompanyTextCode is Nothing unless a subclass overrides it.
                 Dim companyTexts As CompanyReportTexts = companyTextLoader.LoadTexts(TableMaster.GetValueAsInt64(0, "SalesDocument_Company_ID"), CompanyTextCode, m_RE.LanguageNumber)

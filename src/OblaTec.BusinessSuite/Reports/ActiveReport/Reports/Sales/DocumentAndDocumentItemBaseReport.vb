@@ -145,7 +145,7 @@ Namespace Reports.ActiveReport.Reports.Sales
 						End If
 					Next
 
-					'CAS-04877: voor level met summary totals and total below moet het sumbedrag niet getoond worden
+					'voor level met summary totals and total below moet het sumbedrag niet getoond worden
 					If DirectCast(Me.ReportEngine.ActiveReportDataBinder, DataDocumentAndDocumentItemBaseReport).SummaryTotalLocation = OblaTec.BusinessSuite.Reports.ActiveReport.Reports.Sales.SummaryTotalLocation.SummaryWithTotalBelow Then
 						Section.Controls("SUM_Amount").Value = Nothing
 					End If
