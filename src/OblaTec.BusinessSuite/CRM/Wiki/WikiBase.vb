@@ -193,8 +193,7 @@ Public Class ItemWikiBase
     Private Function GetMyRatingID() As Int64
         ' The row must match user, entry and the rating object type. Callers treat a result of 0
         ' as no rating.
-        Dim vResult As Object = Me.GetSQLValue("SELECT ItemRating_ID FROM terpItemsRatings WHERE ItemRating_User_ID=" & Me.Portal.User.ID & " AND ItemRating_Item_ID=" & Me.ID & " AND ItemRating_BOID=" & Me.Portal.GetItemIDbyGUID("66df3b4b-3f06-4996-aa4a-eff4d657278b"))
-        Return vResult
+        Return Me.GetSQLValue("SELECT ItemRating_ID FROM terpItemsRatings WHERE ItemRating_User_ID=" & Me.Portal.User.ID & " AND ItemRating_Item_ID=" & Me.ID & " AND ItemRating_BOID=" & Me.Portal.GetItemIDbyGUID("66df3b4b-3f06-4996-aa4a-eff4d657278b"))
     End Function
 
 End Class
