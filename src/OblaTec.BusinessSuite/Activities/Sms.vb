@@ -1180,7 +1180,7 @@ Namespace Activities
                 Me.Portal.OpenItem(id, BusinessItem.OpenStyle.OpenForWrite).Show()
             Catch ex As Exception
                 Me.Portal.Trace.Log(ex, "Failed to create an email copy", Me)
-                Me.MsgBox("Failed to create an email copy: " & ex.Message, "error", CType(1, MessageBoxStyle), CType(0, MessageBoxButtonStyle))
+                Me.MsgBox("Failed to create an email copy: " & ex.Message, "error", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly)
             End Try
         End Sub
 
@@ -1196,7 +1196,7 @@ Namespace Activities
                 Try
                     ValidateSmsNumbers(Me.Properties("Activity_To"), True)
                 Catch ex As ArgumentException
-                    Me.MsgBox(ex.ParamName, "InvalidData", CType(1, MessageBoxStyle), CType(0, MessageBoxButtonStyle))
+                    Me.MsgBox(ex.ParamName, "InvalidData", MessageBoxStyle.Exclamation, MessageBoxButtonStyle.OKOnly)
                     Return
                 End Try
 
@@ -1207,7 +1207,7 @@ Namespace Activities
                     Me.Properties("Activity_Status_Dimension_ID").Value = "b09720fc-5cf9-408b-9ee1-439de7820fab"
                     Me.SaveAndClose()
                 Else
-                    Me.MsgBox("CantSendNow", "Prime", CType(0, MessageBoxStyle), CType(0, MessageBoxButtonStyle))
+                    Me.MsgBox("CantSendNow", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OKOnly)
                 End If
             Catch dex As BW2Browser.BusinessObjects.BW2DataException
                 Me.OnDataException(dex, False)

@@ -162,8 +162,8 @@ Namespace Attributes
 
             For i As Integer = 0 To colAttributes.Count - 1
                 Dim stAttrib As Attribute = CType(colAttributes.GetByIndex(i), Attribute)
-                ToTable.Columns.Add(stAttrib.Name, CType(8, DataTypeEnum))
-                ToTable.Columns.Add(stAttrib.Name & "_BrowseGUID", CType(8, DataTypeEnum))
+                ToTable.Columns.Add(stAttrib.Name, DataTypeEnum.tString)
+                ToTable.Columns.Add(stAttrib.Name & "_BrowseGUID", DataTypeEnum.tString)
 
                 For t As Integer = 0 To ToTable.RowCount - 1
                     Dim Value As String = ""
@@ -334,7 +334,7 @@ Namespace Attributes
             ' becomes "Color_ID". The name recorded in AttribNames for duplicate checks has no
             ' suffix.
             If BrowseGUID <> "" Then
-                DataType = CType(1, DataTypeEnum)
+                DataType = DataTypeEnum.tInteger
                 AttribName &= "_ID"
             End If
 
@@ -518,7 +518,7 @@ Namespace Attributes
             ' tmpRowIndex keeps each row's original position, because DeleteRow shifts the rows
             ' after it. The delete loop maps a stored position back to the current row through
             ' this column.
-            Table.Columns.Add("tmpRowIndex", CType(1, DataTypeEnum))
+            Table.Columns.Add("tmpRowIndex", DataTypeEnum.tInteger)
             For t As Integer = 0 To Table.RowCount - 1
                 Table.SetValue(t, "tmpRowIndex", t)  'Simply copy the Index because rows will disappear
                 Dim ValueID As Long = Table.GetValue(t, "AttributeValue_ID")
