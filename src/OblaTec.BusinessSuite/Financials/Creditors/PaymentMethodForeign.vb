@@ -17,21 +17,21 @@ Namespace Financials.Creditors
         Protected Overrides Sub OnCreate()
             MyBase.OnCreate()
 
-            Dim warp As BusinessProperty = Properties("AccountPaymentDetail_CreditorAgentType")
-            warp.RequiresValue = True
-            Dim WarpByIdentityTypeListItems As ListItems = New ListItems(True)
-            WarpByIdentityTypeListItems.Add(0, GetCaptionByKey("SWIFTBIC"))
-            WarpByIdentityTypeListItems.Add(1, GetCaptionByKey("Bank"))
-            warp.ListItems = WarpByIdentityTypeListItems
+            Dim creditorAgentTypeProperty As BusinessProperty = Properties("AccountPaymentDetail_CreditorAgentType")
+            creditorAgentTypeProperty.RequiresValue = True
+            Dim creditorAgentTypeListItems As ListItems = New ListItems(True)
+            creditorAgentTypeListItems.Add(0, GetCaptionByKey("SWIFTBIC"))
+            creditorAgentTypeListItems.Add(1, GetCaptionByKey("Bank"))
+            creditorAgentTypeProperty.ListItems = creditorAgentTypeListItems
             ' Restricts the agent type to the two listed keys, 0 and 1.
-            warp.ListStrict = True
+            creditorAgentTypeProperty.ListStrict = True
 
             ' Only new items default to BIC; existing items keep their stored type.
             If ID = 0 Then
-                warp.Value = 0
+                creditorAgentTypeProperty.Value = 0
             End If
 
-            warp = Nothing
+            creditorAgentTypeProperty = Nothing
 
             ' The bank fields must exist before LoadBankDataProperties writes to them.
             AddBankDataProperties(Me)
