@@ -24,9 +24,9 @@ Namespace Purchase.Documents
 
 #Region "Create line from item demands"
         Protected Overrides Sub SaveDocumentItems()
-            Dim lCrap() As Long = Nothing
+            Dim boids() As Long = Nothing
 
-            Dim DemandIDs As Long() = CType(Host.Control("TreeGridSearchResult"), BW2Browser.Controls.TreeGrid).GetSelectedIDs(lCrap)
+            Dim DemandIDs As Long() = CType(Host.Control("TreeGridSearchResult"), BW2Browser.Controls.TreeGrid).GetSelectedIDs(boids)
 
             ' With nothing selected, nothing is written.
             If DemandIDs.Length = 0 Then Exit Sub
