@@ -2931,9 +2931,9 @@ Namespace Reports.ActiveReport.Reports
                             If TypeOf f Is Xml.XmlElement Then
                                 Dim fe As Xml.XmlElement = CType(f, Xml.XmlElement)
                                 Dim selectSql As String = ""
-                                Dim sqert As Xml.XmlElement = XML.GetElement("ExpandSQL", fe)
-                                If sqert IsNot Nothing Then
-                                    selectSql = XML.GetString(sqert)
+                                Dim expandSqlElement As Xml.XmlElement = XML.GetElement("ExpandSQL", fe)
+                                If expandSqlElement IsNot Nothing Then
+                                    selectSql = XML.GetString(expandSqlElement)
                                 End If
                                 If selectSql = "" Then
                                     ' Single Item
