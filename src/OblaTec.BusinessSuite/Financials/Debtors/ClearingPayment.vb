@@ -309,8 +309,8 @@ Namespace Financials.Debtors
 		<Description("Saldo des Buchungsbelegs aktualisieren.")>
 		Private Sub RefreshSaldo()
 			Dim TG2 As TreeGrid = CType(Host.Control("TG2"), TreeGrid)
-			Dim taldo, rest As Decimal
-			taldo = 0
+			Dim saldoTotal, rest As Decimal
+			saldoTotal = 0
 			rest = 0
 			For i As Integer = 0 To TG2.InnerTable.RowCount - 1
 				Dim saldo As Decimal = CDec(TG2.InnerTable.GetValue(i, "SalesDocument_AmountTotal"))
@@ -329,9 +329,9 @@ Namespace Financials.Debtors
 						saldo = 0
 					End If
 				End If
-				taldo += saldo
+				saldoTotal += saldo
 			Next
-			Properties("Runtime_Saldo_Total").Value = taldo
+			Properties("Runtime_Saldo_Total").Value = saldoTotal
 			Properties("Runtime_Saldo_Negativ").Value = rest
 			RefreshButtons()
 		End Sub
