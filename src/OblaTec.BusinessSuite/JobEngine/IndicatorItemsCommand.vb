@@ -104,8 +104,8 @@ Namespace JobEngine
                     Dim types As Type() = New Type() {Portal.GetType(), GetType(String)}
                     ' A script without a public static SharedInvoke taking the portal and a String
                     ' is skipped without error and still counts as success.
-                    Dim bx1 As MethodInfo = patchType.GetMethod("SharedInvoke", types)
-                    If bx1 IsNot Nothing Then patchType.InvokeMember("SharedInvoke", BindingFlags.Public Or BindingFlags.Static Or BindingFlags.InvokeMethod, Nothing, Nothing, pars1)
+                    Dim sharedInvokeMethod As MethodInfo = patchType.GetMethod("SharedInvoke", types)
+                    If sharedInvokeMethod IsNot Nothing Then patchType.InvokeMember("SharedInvoke", BindingFlags.Public Or BindingFlags.Static Or BindingFlags.InvokeMethod, Nothing, Nothing, pars1)
 
                     ' A rule interrupted by stopping is counted neither as success nor as error.
                     If ServiceStopping() Then
