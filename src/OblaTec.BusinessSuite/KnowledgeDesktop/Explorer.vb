@@ -1699,26 +1699,26 @@ Namespace KnowledgeDesktop
 
             'get the menu provider if available from the Businessitem
             If Me.Host.ToolBar.SupportsContextDependentItems Then
-                Dim xbmp As Controls.IMenuProvider
+                Dim menuProvider As Controls.IMenuProvider
 
                 If Not host.BusinessItem Is Nothing Then
-                    xbmp = host.BusinessItem.GetMenuProvider
+                    menuProvider = host.BusinessItem.GetMenuProvider
                 End If
 
                 'check if a treegrid has a ribbonmenukey assigned
-                If xbmp Is Nothing Then
+                If menuProvider Is Nothing Then
                     For Each c As OblaTec.BW2Browser.Forms.Control In host.GetControls
                         If TypeOf c Is OblaTec.BW2Browser.Controls.TreeGrid Then
                             Dim tg As OblaTec.BW2Browser.Controls.TreeGrid = DirectCast(c, OblaTec.BW2Browser.Controls.TreeGrid)
                             If Not String.IsNullOrEmpty(tg.RibbonMenuKeys) Then
-                                xbmp = New Controls.TreeGridMenuProvider(tg)
+                                menuProvider = New Controls.TreeGridMenuProvider(tg)
                                 Exit For
                             End If
                         End If
                     Next
                 End If
 
-                Me.Host.ToolBar.SetMenuProvider(xbmp)
+                Me.Host.ToolBar.SetMenuProvider(menuProvider)
 
             End If
 
