@@ -522,7 +522,6 @@ Partial Public Class BusinessSuiteBase
                 End If
             End If
 
-            '@issue ID 2034598 [Financial message: text changes to lookup-key when postal code is changed]
             ' We must update the reference caption[description] ID if any value mentioned belwo is changed from UI or Behavior
             If InStr(sender.Name, "_Referenced_Caption_ID", CompareMethod.Text) > 0 OrElse InStr(sender.Name, "_Referenced_Description_ID", CompareMethod.Text) > 0 Then
                 ' Here we update the infos from dimension to [finmsg_Items].[Item_Caption]/[finmsg_Items].[Item_Description]

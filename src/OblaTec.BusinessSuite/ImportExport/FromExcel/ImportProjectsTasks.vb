@@ -27,7 +27,7 @@ Namespace ImportExport.FromExcel
                 'import of data created in other environments
                 BItem.Properties("ProjectTask_ImportRequiresActivation").ManagedValue = True
             End If
-            'RFI11007 Excel Import of ProjectTasks with incomplete Parent-ChildRelation
+            'Excel Import of ProjectTasks with incomplete Parent-ChildRelation
             SetProjectTaskParentRelation(BItem)
         End Sub
 
@@ -55,7 +55,7 @@ Namespace ImportExport.FromExcel
 
             If ValueProjectTaskCode <> "" Then
                 Found = True
-                'RFI11008 FindID limited to column ProjectTask_Project_ID
+                'FindID limited to column ProjectTask_Project_ID
                 CType(BItem, BusinessSuiteBase).SetItemByCache(PropProjectTaskCode, ValueProjectTaskCode, "Short", m_FindIDMatchExact)
                 If CLng(PropProjectTaskCode.Value) = 0 AndAlso (ValueProjectTaskCode <> "") Then
                     CType(BItem, BusinessSuiteBase).SetItemByCache(PropProjectTaskCode, ValueProjectTaskCode, "Medium", m_FindIDMatchExact)
