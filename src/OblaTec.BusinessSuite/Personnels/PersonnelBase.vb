@@ -328,7 +328,7 @@ Namespace Personnels
             MyBase.OnClose(cancel)
         End Sub
 
-        Private Sub m_app_ItemDelete1(ByVal ItemID As Long, boi As Infos.BusinessObjectInfo) Handles m_app.ItemDelete
+        Private Sub m_app_ItemDelete(ByVal ItemID As Long, boi As Infos.BusinessObjectInfo) Handles m_app.ItemDelete
             ' Keeps the default pointer from referring to an account deleted anywhere in the
             ' application.
             If CLng(Properties("Personnel_Default_EmailAccount_ID").Value) = ItemID Then
