@@ -2580,9 +2580,8 @@ WHERE [EmailSendingItem_Activity_ID] = " & ItemID
 
         newEmail.ReplaceSignature()
 
-        ' Forward has value 0 in the Type enum, so only Reply and ReplyAll get a salutation
-        ' inserted here. Reordering the enum would change which kinds get one.
-        If mailType <> 0 Then _
+        ' Only Reply and ReplyAll get a salutation inserted here.
+        If mailType <> EmailBase.Type.Forward Then _
             newEmail.ReplaceSalutation()
         newEmail.Show()
 

@@ -273,9 +273,9 @@ Namespace ImportExport
             EnableButtonControl("ButtonImportActivitiesPhones", Enable)
             EnableButtonControl("ButtonImportActivitiesAppointments", Enable)
 
-            ' Products and variants accept every option except 0.
-            EnableButtonControl("ButtonImportProducts", importOption <> 0)
-            EnableButtonControl("ButtonImportProductsVariants", importOption <> 0)
+            ' Products and variants accept every option except CreateAlways.
+            EnableButtonControl("ButtonImportProducts", importOption <> ImportBase.ImportOptionEnum.CreateAlways)
+            EnableButtonControl("ButtonImportProductsVariants", importOption <> ImportBase.ImportOptionEnum.CreateAlways)
             EnableButtonControl("ButtonImportWarehousePositions", Enable)
             EnableButtonControl("ButtonImportFinancialAccounts", Enable)
             EnableButtonControl("ButtonImportDefaultBaseData", Enable)

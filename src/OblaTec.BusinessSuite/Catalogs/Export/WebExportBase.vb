@@ -173,9 +173,9 @@ Namespace Catalogs.Export
             'Multi-execution check
             Dim bIsMulti As Boolean = m_Engine.BusinessItem.ActionCallerInfo.IsMultiAction
 
-            ' Range 0 and OnlyCurrent are not exported; the message is shown only outside a
+            ' FromCurrent and OnlyCurrent are not exported; the message is shown only outside a
             ' multi-action.
-            If Range = 0 OrElse Range = Dialog.DialogBase.Range.OnlyCurrent Then
+            If Range = Dialog.DialogBase.Range.FromCurrent OrElse Range = Dialog.DialogBase.Range.OnlyCurrent Then
                 If Not bIsMulti Then m_Engine.BusinessItem.MsgBox("ToBeImplemented", "Prime", MessageBoxStyle.Information, MessageBoxButtonStyle.OkOnly, Nothing, "")
                 Exit Sub
             End If

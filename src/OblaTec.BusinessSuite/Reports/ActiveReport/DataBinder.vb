@@ -373,7 +373,7 @@ Namespace Reports.ActiveReport
         ''' </summary>
         Protected Overloads Sub AddDataField(ByVal Type As SQLType, ByVal Name As String, Optional ByVal AdditionalPrefix As String = "", Optional ByVal Value As Object = Nothing)
             If Name = "" Then Exit Sub
-            If Type = 0 Then Exit Sub
+            If Type = SQLType.All Then Exit Sub
 
             Name = AdditionalPrefix & GetPrefix(Type) & Name
             If m_DataFields.ContainsKey(Name) = False Then
@@ -397,7 +397,7 @@ Namespace Reports.ActiveReport
         ''' </summary>
         Protected Overloads Sub AddDataFields(ByVal Table As Table, ByVal Type As SQLType, Optional ByVal AdditionalPrefix As String = "")
             If Table Is Nothing Then Exit Sub
-            If Type = 0 Then Exit Sub
+            If Type = SQLType.All Then Exit Sub
 
             For i As Integer = 0 To Table.Columns.Count - 1
                 Dim Name As String = GetDataFieldName(Table.Columns.Column(i), Type, AdditionalPrefix)
