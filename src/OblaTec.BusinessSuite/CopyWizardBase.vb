@@ -209,16 +209,16 @@ Public MustInherit Class CopyWizardBase
           For i As Integer = 0 To Properties.GetUpperBound(0)
             Dim propa() = Split(Properties(i), ";")
             ' The block is exported only if ALL listed properties are True.
-            Dim b2 As Boolean = True
+            Dim allPropertiesTrue As Boolean = True
             For ii As Integer = 0 To propa.GetUpperBound(0)
               If Not CType(Me.Properties(propa(ii)).Value, Boolean) Then
-                b2 = False
+                allPropertiesTrue = False
                 Exit For
               End If
             Next ii
 
             If Portal.ConfigurationInfo.BusinessObjectInfos.Exists(GUIDs(i)) = True Then
-              If b2 = True Then
+              If allPropertiesTrue = True Then
 
                 ' Only this GUID's condition is kept for CopyAttachments.
                 If GUIDs(i) = "d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8" Then
@@ -236,7 +236,7 @@ Public MustInherit Class CopyWizardBase
 
             ElseIf Portal.ConfigurationInfo.BusinessObjectGroupInfos.Exists(GUIDs(i)) = True Then
 
-              If b2 = True Then
+              If allPropertiesTrue = True Then
                 For Each binfo In Portal.ConfigurationInfo.BusinessObjectGroupInfos(GUIDs(i)).Members
                   Stream.Write(binfo.GUID)
                   Portal.ExportAllItems(binfo, Stream, BusinessItem.ReplaceSQL(SQLs(i), True, IDSp, True), "", iti)
