@@ -67,17 +67,17 @@ Public Class DocumentBaseReport
     GetLocationAndDate = ""
 
     If TableMaster.RowCount > 0 Then
-      Dim Str1 As String = CStr(TableMaster.GetValue(0, "CompanySite_City"))
+      Dim siteCity As String = CStr(TableMaster.GetValue(0, "CompanySite_City"))
       Dim DatTmp As Date = CDate(TableMaster.GetValue(0, "SalesDocument_Date"))
-      Dim Str2 As String = DatTmp.ToString("dd. MMMM yyyy", ReportEngine.GetLanguageCulture)
-      If Str1 <> "" Then
-        GetLocationAndDate = Str1
+      Dim formattedDate As String = DatTmp.ToString("dd. MMMM yyyy", ReportEngine.GetLanguageCulture)
+      If siteCity <> "" Then
+        GetLocationAndDate = siteCity
       End If
       If DatTmp <> CDate(Nothing) Then
         If GetLocationAndDate <> "" Then
           GetLocationAndDate &= ", "
         End If
-        GetLocationAndDate &= Str2
+        GetLocationAndDate &= formattedDate
       End If
     End If
 
