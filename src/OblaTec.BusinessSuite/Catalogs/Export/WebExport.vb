@@ -1152,29 +1152,29 @@ Namespace Catalogs.Export
 
 						If SaveThumbnail Then
 							' Delete Old File
-							Dim SmallFile3 As String = ToFolder & "\" & ImageFileName & "_" & ImageID & "_small" & ImgTyp
-							Try : FileFunctions.DeleteFile(SmallFile3) : Catch : End Try
+							Dim SmallFile As String = ToFolder & "\" & ImageFileName & "_" & ImageID & "_small" & ImgTyp
+							Try : FileFunctions.DeleteFile(SmallFile) : Catch : End Try
 							' Resizes to exactly 110 by 110 without keeping the aspect ratio, so
 							' 400 by 200 becomes 110 by 110. The medium size is 310 by 310.
-							Dim b3 As New Bitmap(bmp, 110, 110)
+							Dim smallBitmap As New Bitmap(bmp, 110, 110)
 							' Only a type containing ".jpg" is saved as JPEG; every other type,
 							' ".jpeg" included, is written in GIF format.
 							If InStr(ImgTyp, ".jpg", CompareMethod.Text) > 0 Then
-								b3.Save(SmallFile3, ImageFormat.Jpeg)
+								smallBitmap.Save(SmallFile, ImageFormat.Jpeg)
 							Else
-								b3.Save(SmallFile3, ImageFormat.Gif)
+								smallBitmap.Save(SmallFile, ImageFormat.Gif)
 							End If
-							b3.Dispose()
+							smallBitmap.Dispose()
 						End If
 
 						If SaveAsMediumSize Then
-							Dim b2 As New Bitmap(bmp, 310, 310)
+							Dim mediumBitmap As New Bitmap(bmp, 310, 310)
 							If InStr(ImgTyp, ".jpg", CompareMethod.Text) > 0 Then
-								b2.Save(BigFile, ImageFormat.Jpeg)
+								mediumBitmap.Save(BigFile, ImageFormat.Jpeg)
 							Else
-								b2.Save(BigFile, ImageFormat.Gif)
+								mediumBitmap.Save(BigFile, ImageFormat.Gif)
 							End If
-							b2.Dispose()
+							mediumBitmap.Dispose()
 						End If
 
 						' Dispose and delete the Bitmap from Memory
