@@ -1755,9 +1755,9 @@ Namespace Reports.ActiveReport.Reports
                            (GFInfo.RightHalf_Fields IsNot Nothing AndAlso GFInfo.RightHalf_Fields.Count > 0) Then
                             Dim fp As New GenericFieldsPositions
                             Me.OnAddGenericFieldsControls(GFInfo, fp)
-                            Dim Used1 As Integer = AddGenericFieldsControls(GFInfo, fp, True)
-                            Dim Used2 As Integer = AddGenericFieldsControls(GFInfo, fp, False)
-                            Dim UsedLines As Integer = Math.Max(Used1, Used2)
+                            Dim UsedLeft As Integer = AddGenericFieldsControls(GFInfo, fp, True)
+                            Dim UsedRight As Integer = AddGenericFieldsControls(GFInfo, fp, False)
+                            Dim UsedLines As Integer = Math.Max(UsedLeft, UsedRight)
                             ' The section is always at least two lines high. With the default
                             ' grid, 5 left and 3 right fields give 5 × 0.38 cm = 1.9 cm, and a
                             ' single field still gives 0.76 cm.
