@@ -742,7 +742,7 @@ Where ProductVariantDisposition_ProductVariant_ID = {ID}
     ''' </summary>
     Private Shared Sub SetStandardWarehouseFor100Items(IDs() As Long, CompanyID As Long, CompanySiteID As Long, WarehouseID As Long)
         Dim cnt As Integer = 0
-        Dim cnt2 As Integer = 0
+        Dim doneCount As Integer = 0
         cnt = IDs.GetLength(0)
         For j = 0 To cnt - 1 Step 100
             Dim tmp(Math.Min(100, cnt - j) - 1) As Long
@@ -803,10 +803,10 @@ Where ProductVariantDisposition_ProductVariant_ID = {ID}
                             pvbi.Close()
                         End If
                     End Try
-                    cnt2 += 1
+                    doneCount += 1
                     ' Progress counts variants across all chunks. Example: after 50 of 250
                     ' variants it shows 100 * 50 / 250 = 20.
-                    Portal.CurrentInstance.Application.ProgressBarProvider.ProgressBarPercent = 100 * cnt2 / cnt
+                    Portal.CurrentInstance.Application.ProgressBarProvider.ProgressBarPercent = 100 * doneCount / cnt
 
                 Next
                 dbs.Execute()
