@@ -2142,18 +2142,18 @@ JOIN [dbo].[terpCaptions] ON [Caption_ID] = Dimension_ID
                 i = innertable.GetRowIndex(CLng(o.Key), "View_ID")
 
                 If i >= 0 Then
-                    Dim none As Boolean = False
+                    Dim hasVisibleChild As Boolean = False
 
                     For j As Integer = 0 To innertable.RowCount - 1
                         If CLng(innertable.GetValue(j, "View_Parent_View_ID")) = CLng(o.Key) Then
                             If CInt(innertable.GetValue(j, "RunTimeHide")) = 0 Then
-                                none = True
+                                hasVisibleChild = True
                                 Exit For
                             End If
                         End If
                     Next
 
-                    If Not none Then
+                    If Not hasVisibleChild Then
                         SetHidden(innertable, i)
                     End If
                 End If
