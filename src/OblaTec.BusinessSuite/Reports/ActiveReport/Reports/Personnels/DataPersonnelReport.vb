@@ -68,9 +68,9 @@ Public Class DataPersonnelReport
         Dim tiDic As New Dictionary(Of String, Decimal)
         While tsMonthFrom <= ReportDateUntil
             Dim key As String = tsMonthFrom.Year & Format(tsMonthFrom.Month, "00")
-            Dim Tom As DateTime = tsMonthFrom.AddMonths(1)
-            If Tom > ReportDateUntil Then Tom = ReportDateUntil.AddDays(1).Date
-            Dim tiDuration As TimeSpan = EmpWL.GetTotalWorkTime(tsMonthFrom, Tom, PersonnelID, False)
+            Dim tsMonthTo As DateTime = tsMonthFrom.AddMonths(1)
+            If tsMonthTo > ReportDateUntil Then tsMonthTo = ReportDateUntil.AddDays(1).Date
+            Dim tiDuration As TimeSpan = EmpWL.GetTotalWorkTime(tsMonthFrom, tsMonthTo, PersonnelID, False)
             tiDic.Add(key, tiDuration.TotalHours)
 
             tsMonthFrom = tsMonthFrom.AddMonths(1)
