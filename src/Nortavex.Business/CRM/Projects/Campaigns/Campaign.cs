@@ -471,8 +471,8 @@ WHERE CampaignTarget_Project_ID = {ID}");
         protected virtual IEnumerable<long> GetTargetsByAccounts()
         {
             var button = MessageBoxButton.OK;
-            string f1 = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignTarget_Account_ID = Account_ID AND CampaignTarget_Project_ID = " + ID + " AND CampaignTarget_AccountContact_ID IS NULL)";
-            long[] targetAccountIds = BrowseMultiSelect(Business.Constants.Accounts.Groups.Accounts.Guid, f1, "", ref button, null);
+            string filter = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignTarget_Account_ID = Account_ID AND CampaignTarget_Project_ID = " + ID + " AND CampaignTarget_AccountContact_ID IS NULL)";
+            long[] targetAccountIds = BrowseMultiSelect(Business.Constants.Accounts.Groups.Accounts.Guid, filter, "", ref button, null);
             // Any button other than OK from the browse dialog is treated as cancel, and yields
             // an empty list.
             if (button != MessageBoxButton.OK)
@@ -527,8 +527,8 @@ WHERE CampaignTarget_Project_ID = {ID}");
         protected virtual IEnumerable<long> GetTargetsBySubscriber()
         {
             var button = MessageBoxButton.OK;
-            string f1 = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignSubscriber_ID = CampaignTarget_CampaignSubscriber_ID AND CampaignTarget_Project_ID = " + ID + ")";
-            long[] targetAccountIds = BrowseMultiSelect(Business.Constants.Projects.Objects.CampaignSubscriber.Guid, f1, "", ref button, null);
+            string filter = "NOT EXISTS (SELECT 1 FROM terpCampaignTargets WHERE CampaignSubscriber_ID = CampaignTarget_CampaignSubscriber_ID AND CampaignTarget_Project_ID = " + ID + ")";
+            long[] targetAccountIds = BrowseMultiSelect(Business.Constants.Projects.Objects.CampaignSubscriber.Guid, filter, "", ref button, null);
             if (button != MessageBoxButton.OK)
             {
                 return Enumerable.Empty<long>();
