@@ -36,16 +36,16 @@ namespace Nortavex.Business.CRM.Activity.Appointments {
      IReadOnlyList<IAppointmentCommand> commands) {
             foreach (var command in commands) {
                 switch (command) {
-                    case CreateRecurrenceCommand stuff: {
-                            var x = this.recurrenceService.Value.Create(dbs, appointment, stuff.RecurrencePattern);
+                    case CreateRecurrenceCommand createCommand: {
+                            var recurrences = this.recurrenceService.Value.Create(dbs, appointment, createCommand.RecurrencePattern);
                             // Keyed by employee (Item2) so the organizer's recurrence can be
                             // picked out below; a duplicate employee would make ToDictionary
                             // throw.
-                            stuff.EmployeeRecurrenceIds = x.ToDictionary(x => x.Item2, x => x.Item1);
+                            createCommand.EmployeeRecurrenceIds = recurrences.ToDictionary(x => x.Item2, x => x.Item1);
 
                             // Throws KeyNotFoundException if the service returned no recurrence
                             // for the assignee.
-                            ChangeRecurrenceOnSave(dbs, appointment, propertyResolver, stuff.EmployeeRecurrenceIds[appointment.AssigneeUniqueId]);
+                            ChangeRecurrenceOnSave(dbs, appointment, propertyResolver, createCommand.EmployeeRecurrenceIds[appointment.AssigneeUniqueId]);
                             continue;
                         }
 
