@@ -116,8 +116,7 @@ FROM terpDocumentsTemplates
 WHERE DocumentTemplate_ActivityTemplateSelector_ID = " + Id;
             // The left join can repeat the selector row once per item; only row 0 is read.
             sqlQueries[1] = "SELECT ActivityTemplateSelector_Name, ActivityTemplateSelector_BusinessObject_ID FROM terpActivityTemplatesSelectors LEFT JOIN terpActivityTemplatesSelectorsItems ON ActivityTemplateSelectorItem_ActivityTemplateSelector_ID = ActivityTemplateSelector_ID WHERE ActivityTemplateSelector_ID = " + Id;
-            var results = Portal.CurrentInstance.GetTables(sqlQueries);
-            return results;
+            return Portal.CurrentInstance.GetTables(sqlQueries);
         }
         protected virtual IActivityTemplate GetTemplate(long templateId, long templateBoid)
         {

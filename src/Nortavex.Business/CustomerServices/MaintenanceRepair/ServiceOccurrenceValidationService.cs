@@ -64,7 +64,7 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
             // The schedule is keyed by assignment, so each occurrence finds its recurrence pattern
             // through ServiceAssignmentId; an occurrence for an unknown assignment would throw
             // KeyNotFoundException.
-            var result = ContainerFactory.GetItem<IServiceSchedule>()
+            return ContainerFactory.GetItem<IServiceSchedule>()
                                     .GetServiceOccurrences(
                                         maintenanceObjectServices.Keys,
                                         startDate,
@@ -79,7 +79,6 @@ namespace Nortavex.Business.CustomerServices.MaintenanceRepair
                                     .ThenBy(x => x.ServiceOccurrence.ServiceId)
                                     .ThenBy(x => x.ServiceOccurrence.Index)
                                     .ToList();
-            return result;
         }
 
         /// <summary>

@@ -83,8 +83,7 @@ AND
     PurchaseDocument_Date < {dateEnd}
 Group By PurchaseDocument_Currency_ID, FinancialAccount_ID";
 
-            var result = portal.GetTable(parentBI.ReplaceSQL(sql));
-            return result;
+            return portal.GetTable(parentBI.ReplaceSQL(sql));
         }
 
         public override List<OutstandingAccountsDocumentDTO> GetOutstandingAccountsTable(long companyId, DateTime end, BusinessItem parentBI)

@@ -297,8 +297,7 @@ namespace Nortavex.Business.Finance.Processing
                 throw ex;
             }
 
-            var result = Loader.LoadBankAccount(baId);
-            return result;
+            return Loader.LoadBankAccount(baId);
         }
 
         /// <summary>

@@ -140,7 +140,7 @@ namespace Nortavex.Business.Preview.CRM
 
 			// Row key and menu fields are written as literals rather than the overridden
 			// properties, so both must be changed together.
-			var result = new Previews.Models.ViewGridInfo
+			return new Previews.Models.ViewGridInfo
 			{
 				SQL = GetSQL(),
 				Columns = columns,
@@ -182,7 +182,6 @@ namespace Nortavex.Business.Preview.CRM
 					"Project_DateEnd"
 				}
 			};
-			return result;
 		}
 
 		/// <summary>
@@ -200,7 +199,7 @@ namespace Nortavex.Business.Preview.CRM
 			// The join to the project management view supplies ProjectManagement_IsManager. Row
 			// count is limited by the @TopItemCount parameter, and Layout.LinkCondition restricts
 			// rows to the widget's link.
-			var result = new Previews.Models.CustomSQLInfo
+			return new Previews.Models.CustomSQLInfo
 			{
 				SelectSQLSection = $@"
 SELECT TOP (@TopItemCount)
@@ -230,7 +229,6 @@ WHERE
 	Project_BOID IN ({string.Join(", ", staffId)})
 	AND {Layout.LinkCondition}"
 			};
-			return result;
 		}
 	}
 }

@@ -174,7 +174,7 @@ namespace Nortavex.Business.Preview.CustomerService
 
 			// RowKeyFieldName and the MenuActions fields reuse the overridden names, so a subclass
 			// changing them keeps row keys and menu data consistent.
-			var result = new Previews.Models.ViewGridInfo
+			return new Previews.Models.ViewGridInfo
 			{
 				SQL = GetSQL(),
 				Columns = columns,
@@ -223,7 +223,6 @@ namespace Nortavex.Business.Preview.CustomerService
 					"Service_DateStart",
 				}
 			};
-			return result;
 		}
 
 		/// <summary>
@@ -241,7 +240,7 @@ namespace Nortavex.Business.Preview.CustomerService
 			// Row count comes from the @TopItemCount parameter. The BOID list is integer ids
 			// joined into the text, and Layout.LinkCondition appends the widget's link
 			// restriction.
-			var result = new Previews.Models.CustomSQLInfo
+			return new Previews.Models.CustomSQLInfo
 			{
 				SelectSQLSection = $@"
 SELECT TOP (@TopItemCount)
@@ -265,7 +264,6 @@ WHERE
 	Service_BOID IN ({string.Join(", ", staffId)})
 	AND {Layout.LinkCondition}"
 			};
-			return result;
 		}
 	}
 }

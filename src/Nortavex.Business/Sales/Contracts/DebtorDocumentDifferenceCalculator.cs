@@ -127,13 +127,12 @@ namespace Nortavex.Business.Sales.Contracts
                 difference.Add(cancellation);
             }
 
-            var result = new DebtorDocumentDifference
+            return new DebtorDocumentDifference
             {
                 Document = invoiceForPeriod,
                 Difference = difference,
                 DifferentialDocumentAmount = DocumentDifferenceCalculator.CalculateTotalAmount(difference)
             };
-            return result;
         }
 
         private DebtorDocumentDifference CreateDifferenceToPreviousVersionPerPeriod(ContractVersionInfo version, IEnumerable<ContractDebtorDocumentInfo> documents)
@@ -170,13 +169,12 @@ namespace Nortavex.Business.Sales.Contracts
             var priceComponentDurationInDays = Convert.ToInt32(invoiceForPeriod.Period.TotalDuration.TotalDays + 1);
             var versionDurationInDaysUntilPeriodEnd = GetVersionDurationInDaysUntilPeriodEnd(invoiceForPeriod.Period, version);
             var difference = DocumentDifferenceCalculator.CreateDifference(version.VersionId, previousVersion.VersionId, priceComponentDurationInDays, versionDurationInDaysUntilPeriodEnd);
-            var result = new DebtorDocumentDifference
+            return new DebtorDocumentDifference
             {
                 Document = invoiceForPeriod,
                 Difference = difference,
                 DifferentialDocumentAmount = DocumentDifferenceCalculator.CalculateTotalAmount(difference)
             };
-            return result;
         }
 
         /// <summary>
@@ -237,8 +235,7 @@ namespace Nortavex.Business.Sales.Contracts
             var versionDurationPeriodStart = period.Start > version.StartDate
                 ? period.Start
                 : version.StartDate;
-            var result = Convert.ToInt32((period.End - versionDurationPeriodStart).TotalDays) + 1;
-            return result;
+            return Convert.ToInt32((period.End - versionDurationPeriodStart).TotalDays) + 1;
         }
     }
 }

@@ -345,7 +345,7 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Commerce
 
             // With no rows, a single zero item with an empty currency is returned, so the view
             // always has a row to show.
-            var result2 = new List<MySalesOrdersItemInfo>
+            return new List<MySalesOrdersItemInfo>
                           {
                               new MySalesOrdersItemInfo
                               {
@@ -356,7 +356,6 @@ namespace Nortavex.Business.Common.Explorer.DesktopItemControllers.Commerce
                                   PersentagesValue = 0
                               }
                           };
-            return result2;
         }
 
         #region internal classes
