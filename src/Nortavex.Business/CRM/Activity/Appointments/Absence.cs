@@ -91,10 +91,10 @@ namespace Nortavex.Business.CRM.Activity.Appointments
                     // The stored dates are turned into the effective interval, so an all-day
                     // absence is checked over its whole days and not from midnight to midnight.
                     DateTimeInterval interval = EmployeeCalendarInterval.AppointmentToInteval(StartDate, EndDate, IsAllDay);
-                    IEmployeeDisposition viface = EmployeeDispositionFactory.Instance;
+                    IEmployeeDisposition disposition = EmployeeDispositionFactory.Instance;
                     try
                     {
-                        Overallocation overallocation = viface.ValidateNonWorkTime(new NonWorkTimeInfo(ID, empId, interval.Start, interval.End));
+                        Overallocation overallocation = disposition.ValidateNonWorkTime(new NonWorkTimeInfo(ID, empId, interval.Start, interval.End));
                         if (overallocation != null)
                         {
                             if (!ResourceDispositionExtensions.ShowOverallocationWarningAndContinue(this, overallocation))
