@@ -113,7 +113,7 @@ namespace Nortavex.Business.ERP.Services
             if (Portal.User.IsAPIUser)
                 return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.Disabled };
 
-            var staspOutput = Portal.GetTable(
+            var attendanceTable = Portal.GetTable(
                 $@"
 SELECT Personnel_AttendanceServiceEnabled, EmployeeAttendanceTime_ID, EmployeeAttendanceTime_DateStart
 FROM terpPersonnels
@@ -121,7 +121,7 @@ LEFT JOIN terpEmployeeAttendanceTimes ON EmployeeAttendanceTime_Personnel_ID = P
 WHERE Personnel_ID = {Portal.User.ID}");
             // More than one open timer should not exist. It is logged and treated as disabled, so
             // both start and stop are refused.
-            if (staspOutput.RowCount > 1)
+            if (attendanceTable.RowCount > 1)
             {
                 ts.Error1($"Attendance time servise in a wrong state: more than one running attendance times for user {Portal.User.ID}");
                 return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.Disabled };
@@ -129,10 +129,10 @@ WHERE Personnel_ID = {Portal.User.ID}");
 
             // Assumes the user has a personnel row and reads row 0 without checking for an empty
             // table.
-            if (!staspOutput.GetValueAsBoolean(0, "Personnel_AttendanceServiceEnabled"))
+            if (!attendanceTable.GetValueAsBoolean(0, "Personnel_AttendanceServiceEnabled"))
                 return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.Disabled };
 
-            var attendanceId = staspOutput.GetValueAsInt64(0, "EmployeeAttendanceTime_ID");
+            var attendanceId = attendanceTable.GetValueAsInt64(0, "EmployeeAttendanceTime_ID");
             if (attendanceId == 0)
                 return new LastAttendanceInfo() { State = EmployeeAttendanceTimeState.AttendanceTimerStopped };
 
@@ -141,7 +141,7 @@ WHERE Personnel_ID = {Portal.User.ID}");
             {
                 State = EmployeeAttendanceTimeState.AttendanceTimerRunning,
                 Id = attendanceId,
-                Start = staspOutput.GetValueAsDateTime(0, "EmployeeAttendanceTime_DateStart")
+                Start = attendanceTable.GetValueAsDateTime(0, "EmployeeAttendanceTime_DateStart")
             };
         }
 
