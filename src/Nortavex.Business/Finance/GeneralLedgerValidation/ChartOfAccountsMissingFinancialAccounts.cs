@@ -119,7 +119,7 @@ WHERE
             accountBalanceReportHelper.CalculateGroupedSaldo(missingAccountsTable, AccountBalanceReportType.None);
             // Rows of Report_Type 2 get their totals cleared, so total columns show values only on
             // the other rows.
-            var notTotalRowsIds = missingAccountsTable.GetTableRows().Where(r => r.AsInt32("Report_Type") == 2).Select(r => r.AsInt64("FinancialAccount_ID")).ToList();
+            var notTotalRowsIds = missingAccountsTable.GetTableRows().Where(r => r.AsInt32("Report_Type") == (int)AccountBalanceReportType.IncomeStatement).Select(r => r.AsInt64("FinancialAccount_ID")).ToList();
             foreach (var id in notTotalRowsIds)
             {
                 // Each ID is looked up again because the helper may have reordered or added rows;
