@@ -754,7 +754,7 @@ namespace Nortavex.Business.CRM.Activity.Appointments
 
         private void OnPatternTypeChanged(long patternDimensionId)
         {
-            if (patternDimensionId == 0)
+            if (patternDimensionId == PatternTypeNone)
             {
                 // An appointment already stored in a recurrence cannot drop its pattern;
                 // ToRecurrence and deleting handle those cases instead.
