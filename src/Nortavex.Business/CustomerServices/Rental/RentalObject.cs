@@ -18,9 +18,9 @@ namespace Nortavex.Business.CustomerServices.Rental
         /// <summary>
         /// A linear scan is enough because the table is small and fixed.
         /// </summary>
-        private static bool IsStatusTransitionAllowed(long sourcelStatusId, long targetlStatusId)
+        private static bool IsStatusTransitionAllowed(long sourceStatusId, long targetStatusId)
         {
-            return AllowedStatusTransitions.Any(x => x.Item1 == sourcelStatusId && x.Item2 == targetlStatusId);
+            return AllowedStatusTransitions.Any(x => x.Item1 == sourceStatusId && x.Item2 == targetStatusId);
         }
 
         /// <summary>
