@@ -600,7 +600,7 @@ ORDER BY [EmailRule_OrderBy]";
         }
 
         /// <summary>
-        /// Browse of 017 whose dialog result (a ByRef that C# cannot leave out) is not needed.
+        /// Browse of OblaTec.BW2Browser whose dialog result (a ByRef that C# cannot leave out) is not needed.
         /// </summary>
         private long Browse(string objectGuid, long inValue, string filter, string validationRuleTable)
         {

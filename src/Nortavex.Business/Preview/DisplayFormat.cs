@@ -17,7 +17,7 @@ namespace Nortavex.Business.Preview
                 public const string Numeric = "Numeric";
 
                 /// <summary>
-                /// The cell shows the picture of the referenced item (012's list previewers).
+                /// The cell shows the picture of the referenced item (the list previewers of Nortavex.Previews).
                 /// </summary>
                 public const string PictureName = "picturename";
             }

@@ -6,7 +6,7 @@ namespace Nortavex.Business.Finance.Messages
 {
     /// <summary>
     /// The ISO 20022 customer credit transfer file (pain.001) of a payment instruction document,
-    /// written by part 023's generator (which checks the payments first and throws an
+    /// written by Iso.PaymentGenerator (which checks the payments first and throws an
     /// AggregateException of every problem it finds). Collective booking asks the bank for a
     /// detailed advice (CWD), single booking for none (NOA).
     /// </summary>
@@ -99,7 +99,7 @@ namespace Nortavex.Business.Finance.Messages
 
         /// <summary>
         /// A domestic IBAN payment is in national currency when it is in CHF or EUR (the currencies
-        /// 023 allows for it), else in foreign currency; a foreign IBAN is paid by SWIFT; a Swiss
+        /// Iso.PaymentGenerator allows for it), else in foreign currency; a foreign IBAN is paid by SWIFT; a Swiss
         /// QR payment slip is a domestic payment in national currency.
         /// </summary>
         private static Iso.PaymentType GetPaymentType(PaymentInstructionLine line)
@@ -122,7 +122,7 @@ namespace Nortavex.Business.Finance.Messages
         /// <summary>
         /// As the data provider gives them: OUR for the document's rule "paid by creditor", BEN for
         /// "paid by debtor", SHA shared. SLEV (the data provider's value for "no rule set") is no
-        /// rule: 023 then sets SLEV for SEPA and refuses a SWIFT or foreign-currency payment
+        /// rule: Iso.PaymentGenerator then sets SLEV for SEPA and refuses a SWIFT or foreign-currency payment
         /// without one.
         /// </summary>
         private static Iso.PaymentChargingRule GetChargingRule(PaymentChargingRuleType rule)
