@@ -246,7 +246,7 @@ namespace Nortavex.Controls {
 			TextEditor.BeginUpdate();
 			// BW2ToHTMLConverter.PreConfigureRichEditStyle modifies the BackColor but this functions is used the RTF deserialize only. Need for PropertyGrid
 			TextEditor.ActiveView.BackColor = Color.White;
-            // #CASE 126529 #CASE 126531 - Link's tooltip in Word editor doesn't showed up properly and has duplicated URL. Need to add the customizable ToolTipController
+            // Link's tooltip in Word editor doesn't showed up properly and has duplicated URL. Need to add the customizable ToolTipController
             TextEditor.ToolTipController = new Nortavex.Controls.TextEditor.DetailedToolTipController(base.Container.BusinessItem);
             TextEditor.EndUpdate();
 
@@ -305,7 +305,7 @@ namespace Nortavex.Controls {
 					}
 					else
 					{
-                        //#CASE 146459#The below code can't 'Beging' only charachter, it need to be 'Beging' by range of document and then we can remove the range of charachters insted of range of original doc
+                        //The below code can't 'Beging' only charachter, it need to be 'Beging' by range of document and then we can remove the range of charachters insted of range of original doc
                         DocumentRange originalDocumentRange = TextEditor.Document.Selection;
                         // BeginUpdateCharacters needs a real document range, so with an empty
                         // selection the selection is widened to the one character at the caret,
@@ -330,7 +330,7 @@ namespace Nortavex.Controls {
 					}
 
 					// Getting the character properties
-                    //#CASE 146459#The below code can't 'End' only charachter, it need to be 'End' by range of document to match code above
+                    //The below code can't 'End' only charachter, it need to be 'End' by range of document to match code above
                     TextEditor.Document.EndUpdateCharacters(prop);
 
 					// Configures the ClipBoard buttons state
@@ -488,7 +488,7 @@ namespace Nortavex.Controls {
         {
             if (TextEditor != null && TextEditor.ToolTipController != null)
             {
-                // #CASE 126529 #CASE 126531 - Link's tooltip in Word editor doesn't showed up properly and has duplicated URL. Need to add the customizable ToolTipController            
+                // Link's tooltip in Word editor doesn't showed up properly and has duplicated URL. Need to add the customizable ToolTipController            
                 TextEditor.ToolTipController.Dispose();
                 TextEditor.ToolTipController = null;
             }
@@ -1689,7 +1689,7 @@ namespace Nortavex.Controls {
             // the value is consumed once and cleared so later loads keep their own state.
             if (m_DelayedModified.HasValue && TextEditor.IsHandleCreated)
             {
-                // Case 114248. However need to access modified property from main ui thread
+                // Need to access modified property from main ui thread
                 TextEditor.BeginInvoke(new MethodInvoker(()  =>
                 {
                     if (m_DelayedModified.HasValue)

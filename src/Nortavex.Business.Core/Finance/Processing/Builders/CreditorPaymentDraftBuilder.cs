@@ -69,7 +69,6 @@ namespace Nortavex.Business.Finance.Processing.Builders
 
             var commands = new CommandCollection();
 
-            // CFC-2264
             commands.AddCommands(this.CreateLinkFinancialStatementItemToCreditorDocumentCommands(this.BankTransaction.FinancialStatementItemId, this.PaymentDraft));
             var paymentOrderItemBuilder = new CompletePaymentOrderItemBuilder(this.Loader, this.PaymentOrderItem, this.PaymentDraft, this.BankTransaction);
             commands.AddCommands(paymentOrderItemBuilder.BuildCreditorPaymentDraft());

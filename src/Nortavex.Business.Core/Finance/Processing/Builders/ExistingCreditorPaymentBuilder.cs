@@ -30,7 +30,6 @@ namespace Nortavex.Business.Finance.Processing.Builders
         {
             var commands = new CommandCollection();
 
-            // CFC-2264
             commands.AddCommands(this.CreateLinkFinancialStatementItemToCreditorDocumentCommands(this.BankTransaction.FinancialStatementItemId, this.Payment));
 
             yield return commands;

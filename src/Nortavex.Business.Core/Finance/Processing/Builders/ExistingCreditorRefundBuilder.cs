@@ -28,7 +28,6 @@ namespace Nortavex.Business.Finance.Processing.Builders
         {
             var commands = new CommandCollection();
 
-            // CFC-2264
             commands.AddCommands(this.CreateLinkFinancialStatementItemToCreditorDocumentCommands(this.BankTransaction.FinancialStatementItemId, this.CreditorRefund));
 
             // Linking is yielded on its own, so it is applied even when the rate update or

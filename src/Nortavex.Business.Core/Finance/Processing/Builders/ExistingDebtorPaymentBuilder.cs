@@ -28,7 +28,6 @@ namespace Nortavex.Business.Finance.Processing.Builders
         {
             var commands = new CommandCollection();
 
-            // CFC-2264
             commands.AddCommands(this.CreateLinkFinancialStatementItemToDebtorDocumentCommands(this.BankTransaction.FinancialStatementItemId, this.Payment));
 
             yield return commands;

@@ -48,7 +48,6 @@ namespace Nortavex.Business.Finance.Processing.Builders
         {
             var commands = new CommandCollection();
 
-            // CFC-2264
             commands.AddCommands(this.CreateLinkFinancialStatementItemToDebtorDocumentCommands(this.BankTransaction.FinancialStatementItemId, this.DebtorRefund));
 
             // The payment order item is completed in the same batch as the link, so both are
