@@ -29,16 +29,16 @@ namespace Nortavex.Business.Recurrence
                     startAt = DateTime.DaysInMonth(Year, Month);
                     break;
             }
-            // F is the step direction: +1 when counting forward from the first, -1 when counting
+            // step is the direction: +1 when counting forward from the first, -1 when counting
             // back from the last day.
-            int F = 1;
+            int step = 1;
             if (doFromEnd)
             {
-                F = -1;
+                step = -1;
             }
 
             DateTime ret = new DateTime(Year, Month, startAt);
-            DayOfWeek r = DayOfWeek.Sunday;
+            DayOfWeek targetDay = DayOfWeek.Sunday;
             switch (WeekdayChoice)
             {
                 case WeekdayChoice.Day:
@@ -53,8 +53,8 @@ namespace Nortavex.Business.Recurrence
                         return new DateTime(Year, Month, alterNumber);
                     }
                 case WeekdayChoice.Weekday:
-                    Int32 i1 = 0;
-                    bool b1 = false;
+                    Int32 weekdayCount = 0;
+                    bool weekdayFound = false;
                     switch(ret.DayOfWeek)
                     {
                         case DayOfWeek.Monday:
@@ -64,15 +64,15 @@ namespace Nortavex.Business.Recurrence
                         case DayOfWeek.Friday:
                             // The start day counts as the first match if it already qualifies, so
                             // the first weekday can be the 1st itself.
-                            b1 = true;
-                            i1 = i1 + 1;
+                            weekdayFound = true;
+                            weekdayCount = weekdayCount + 1;
                             break;
                     }
                     // Stops when the match count reaches alterNumber. Last keeps alterNumber 1, so
                     // it stops at the first match going backwards.
-                    while (!b1 || i1 != alterNumber)
+                    while (!weekdayFound || weekdayCount != alterNumber)
                     {
-                        ret = ret.AddDays(F);
+                        ret = ret.AddDays(step);
                         switch (ret.DayOfWeek)
                         {
                             case DayOfWeek.Monday:
@@ -80,34 +80,34 @@ namespace Nortavex.Business.Recurrence
                             case DayOfWeek.Wednesday:
                             case DayOfWeek.Thursday:
                             case DayOfWeek.Friday:
-                                b1 = true;
-                                i1 = i1 + 1;
+                                weekdayFound = true;
+                                weekdayCount = weekdayCount + 1;
                                 break;
                         }
                     }
                     return ret;
                 case WeekdayChoice.Weekendday:
-                    Int32 i2 = 0;
-                    bool b2 = false;
+                    Int32 weekendDayCount = 0;
+                    bool weekendDayFound = false;
                     switch (ret.DayOfWeek)
                     {
                         case DayOfWeek.Sunday:
                         case DayOfWeek.Saturday:
-                            b2 = true;
-                            i2 = i2 + 1;
+                            weekendDayFound = true;
+                            weekendDayCount = weekendDayCount + 1;
                             break;
                     }
                     // Same counting as the weekday case, but Saturday and Sunday are the days that
                     // match.
-                    while (!b2 || i2 != alterNumber)
+                    while (!weekendDayFound || weekendDayCount != alterNumber)
                     {
-                        ret = ret.AddDays(F);
+                        ret = ret.AddDays(step);
                         switch (ret.DayOfWeek)
                         {
                             case DayOfWeek.Sunday:
                             case DayOfWeek.Saturday:
-                                b2 = true;
-                                i2 = i2 + 1;
+                                weekendDayFound = true;
+                                weekendDayCount = weekendDayCount + 1;
                                 break;
                         }
                     }
@@ -115,22 +115,22 @@ namespace Nortavex.Business.Recurrence
                 default:
                     // Specific day names map to a DayOfWeek and are counted the same way. Example:
                     // the second Tuesday of March 2024 is the 12th.
-                    r = RecurrenceFactory.ConvertWeekdayChoiceToDayOfWeek(WeekdayChoice);
-                    Int32 i = 0;
-                    bool b = false;
+                    targetDay = RecurrenceFactory.ConvertWeekdayChoiceToDayOfWeek(WeekdayChoice);
+                    Int32 dayCount = 0;
+                    bool dayFound = false;
 
-                    if (ret.DayOfWeek == r)
+                    if (ret.DayOfWeek == targetDay)
                     {
-                        b = true;
-                        i = i + 1;
+                        dayFound = true;
+                        dayCount = dayCount + 1;
                     }
-                    while (!b || i != alterNumber)
+                    while (!dayFound || dayCount != alterNumber)
                     {
-                        ret = ret.AddDays(F);
-                        if (ret.DayOfWeek == r)
+                        ret = ret.AddDays(step);
+                        if (ret.DayOfWeek == targetDay)
                         {
-                            b = true;
-                            i = i + 1;
+                            dayFound = true;
+                            dayCount = dayCount + 1;
                         }
                     }
                     return ret;
