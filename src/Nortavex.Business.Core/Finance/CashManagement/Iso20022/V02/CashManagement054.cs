@@ -448,15 +448,15 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
         private decimal? CalculateExchangeRateFromAmounts(
             IEnumerable<ActiveOrHistoricCurrencyAndAmount> amountDetails, long targetCurrencyId, long sourceCurrencyId)
         {
-            decimal? currency = amountDetails.FirstOrDefault(x => x?.Ccy != null && GetCurrencyId(x.Ccy) == targetCurrencyId)?.Value;
-            decimal? currency2 = amountDetails.FirstOrDefault(x => x?.Ccy != null && GetCurrencyId(x.Ccy) == sourceCurrencyId)?.Value;
-            if (currency == null || currency2 == null || currency2 == 0)
+            decimal? targetAmount = amountDetails.FirstOrDefault(x => x?.Ccy != null && GetCurrencyId(x.Ccy) == targetCurrencyId)?.Value;
+            decimal? sourceAmount = amountDetails.FirstOrDefault(x => x?.Ccy != null && GetCurrencyId(x.Ccy) == sourceCurrencyId)?.Value;
+            if (targetAmount == null || sourceAmount == null || sourceAmount == 0)
             {
                 return null;
             }
 
-            decimal? num = currency;
-            decimal? num2 = currency2;
+            decimal? num = targetAmount;
+            decimal? num2 = sourceAmount;
             if (!(num.HasValue & num2.HasValue))
             {
                 return null;
