@@ -455,14 +455,12 @@ namespace Nortavex.Business.Finance.CashManagement.Iso20022.V02
                 return null;
             }
 
-            decimal? num = targetAmount;
-            decimal? num2 = sourceAmount;
-            if (!(num.HasValue & num2.HasValue))
+            if (!(targetAmount.HasValue & sourceAmount.HasValue))
             {
                 return null;
             }
 
-            return num.GetValueOrDefault() / num2.GetValueOrDefault();
+            return targetAmount.GetValueOrDefault() / sourceAmount.GetValueOrDefault();
         }
 
         private AccountStatementDataBatch GetBatchData(BatchInformation2 batch, ReportEntry2 reportEntry)
