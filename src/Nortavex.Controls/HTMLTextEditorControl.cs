@@ -999,10 +999,10 @@ namespace Nortavex.Controls {
 
                     MenuItem item = m_ContextMenuManager.AddCommandButton(m_CommandManager.GetCommand("bold"), OnContextMenuItemClick);
 					item.Checked = (prop.Bold != null && (bool)prop.Bold);
-					MenuItem item2 = m_ContextMenuManager.AddCommandButton(m_CommandManager.GetCommand("italic"), OnContextMenuItemClick);
-					item2.Checked = (prop.Italic != null && (bool)prop.Italic);
-					MenuItem item3 = m_ContextMenuManager.AddCommandButton(m_CommandManager.GetCommand("underline"), OnContextMenuItemClick);
-					item3.Checked = (prop.Underline != null && prop.Underline != UnderlineType.None);
+					MenuItem italicItem = m_ContextMenuManager.AddCommandButton(m_CommandManager.GetCommand("italic"), OnContextMenuItemClick);
+					italicItem.Checked = (prop.Italic != null && (bool)prop.Italic);
+					MenuItem underlineItem = m_ContextMenuManager.AddCommandButton(m_CommandManager.GetCommand("underline"), OnContextMenuItemClick);
+					underlineItem.Checked = (prop.Underline != null && prop.Underline != UnderlineType.None);
                     // Matches the BeginUpdateCharacters call above; both branches must reach it.
                     TextEditor.Document.EndUpdateCharacters(prop);
 
