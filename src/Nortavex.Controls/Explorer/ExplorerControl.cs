@@ -387,11 +387,11 @@ namespace Nortavex.Controls.Explorer
                     {
                         var linkControl = new ClosedNotificationLinkControl(this.info.ClosedNotificationTranslation);
                         linkControl.HyperlinkClick += this.OnClosedNotificationLinkClick;
-                        var item2 = tabPage.AddItem();
-                        ((DevExpress.XtraLayout.BaseLayoutItem)item2).TextVisible = false;
-                        item2.Control = linkControl;
-                        item2.ContentVertAlignment = DevExpress.Utils.VertAlignment.Bottom;
-                        item2.ContentHorzAlignment = DevExpress.Utils.HorzAlignment.Near;
+                        var linkItem = tabPage.AddItem();
+                        ((DevExpress.XtraLayout.BaseLayoutItem)linkItem).TextVisible = false;
+                        linkItem.Control = linkControl;
+                        linkItem.ContentVertAlignment = DevExpress.Utils.VertAlignment.Bottom;
+                        linkItem.ContentHorzAlignment = DevExpress.Utils.HorzAlignment.Near;
                     }
                 }
                 if (userSettings.SelectedItemIndex < container.TabPages.Count)
