@@ -26,20 +26,20 @@ namespace Nortavex.Controls.TextEditor.TextEditorCommands
                 OblaTec.BW2Browser.Forms.MessageBoxButton eReturn = OblaTec.BW2Browser.Forms.MessageBoxButton.Cancel;
                 // The browse is limited to documents with common image extensions; a non-OK result
                 // or id 0 means cancel.
-                long lng = m_Owner.Container.BusinessItem.Browse("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8", 0, "Document_Type IN ('.jpg', '.jpeg', '.gif', '.png', '.tif', '.bmp')", "", ref eReturn);
-                if (eReturn == OblaTec.BW2Browser.Forms.MessageBoxButton.OK && lng != 0)
+                long documentId = m_Owner.Container.BusinessItem.Browse("d7cd96a8-bd8c-484f-a0ea-35bd005f9ab8", 0, "Document_Type IN ('.jpg', '.jpeg', '.gif', '.png', '.tif', '.bmp')", "", ref eReturn);
+                if (eReturn == OblaTec.BW2Browser.Forms.MessageBoxButton.OK && documentId != 0)
                 {
                     // The item is opened by GUID, so the browsed id is mapped to its GUID first.
-                    string strGuid = m_Owner.Container.ControlDataProvider.Portal.GetItemGUIDbyID(lng);
+                    string strGuid = m_Owner.Container.ControlDataProvider.Portal.GetItemGUIDbyID(documentId);
 
                     try
                     {
                         OblaTec.BW2Browser.BusinessObjects.AttachmentItem Item = (OblaTec.BW2Browser.BusinessObjects.AttachmentItem)m_Owner.Container.ControlDataProvider.Portal.OpenItem(strGuid, OblaTec.BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly);
-                        byte[] tmp = Item.GetBytes();
+                        byte[] imageBytes = Item.GetBytes();
                         // Image.FromStream needs the stream open for the image's lifetime, so the
                         // stream is not disposed here.
                         Sys.IO.MemoryStream stream = new Sys.IO.MemoryStream();
-                        stream.Write(tmp, 0, tmp.Length);
+                        stream.Write(imageBytes, 0, imageBytes.Length);
                         System.Drawing.Image img = System.Drawing.Image.FromStream(stream, true);
                         m_Owner.InsertPicture(img);
                         // Close is skipped when decoding or inserting throws; the error is only
