@@ -104,7 +104,7 @@ namespace Nortavex.Controls.Dashboard
 			{
 				return;
 			}
-			MessageBoxButton Button2 = MessageBoxButton.OK;
+			MessageBoxButton pressedButton = MessageBoxButton.OK;
 			string SQLFilter = string.Empty;
 			// With a business object configured, the browse list only offers dashboards bound to
 			// it; zero shows all.
@@ -113,11 +113,11 @@ namespace Nortavex.Controls.Dashboard
 				SQLFilter = "Dashboard_BusinessObject_ID = " + DashboardBusinessObjectId;
 			}
 			// The currently loaded dashboard is passed in as the preselected entry.
-			long num = Browse("8c15c8ac-65dc-43c3-943b-7e4c10e9b59d", m_LoadedDashboardId, SQLFilter, null, ref Button2);
+			long dashboardId = Browse("8c15c8ac-65dc-43c3-943b-7e4c10e9b59d", m_LoadedDashboardId, SQLFilter, null, ref pressedButton);
 			// Cancelling or choosing nothing leaves the current dashboard loaded.
-			if (Button2 == MessageBoxButton.OK && num != 0L)
+			if (pressedButton == MessageBoxButton.OK && dashboardId != 0L)
 			{
-				LoadDashboardDefinition(num);
+				LoadDashboardDefinition(dashboardId);
 			}
 		}
 	}
