@@ -82,16 +82,16 @@ namespace Nortavex.Controls.Dashboard.DataSource
 				{
 					_statementFilterKeys = new HashSet<string>();
 					StringBuilder stringBuilder = new StringBuilder();
-					string[] array = value.Split(new char[1] { ';' }, StringSplitOptions.RemoveEmptyEntries);
-					foreach (string text in array)
+					string[] keys = value.Split(new char[1] { ';' }, StringSplitOptions.RemoveEmptyEntries);
+					foreach (string key in keys)
 					{
-						if (text.IndexOf(':') > 0)
+						if (key.IndexOf(':') > 0)
 						{
-							_statementFilterKeys.Add(text);
+							_statementFilterKeys.Add(key);
 						}
 						else
 						{
-							stringBuilder.Append(text).Append(';');
+							stringBuilder.Append(key).Append(';');
 						}
 					}
 					_whereFilterKeys = stringBuilder.ToString();
@@ -165,11 +165,11 @@ namespace Nortavex.Controls.Dashboard.DataSource
 				dataColumn.Caption = dataTable.Columns[value.Name].Caption;
 				foreach (DataRow row in dataTable.Rows)
 				{
-					object obj = row[value.Name];
-					if (obj != null && obj != DBNull.Value)
+					object cellValue = row[value.Name];
+					if (cellValue != null && cellValue != DBNull.Value)
 					{
-						long iD = Convert.ToInt64(obj);
-						string itemText = Portal.CurrentInstance.Cache.GetItemText(iD, value.TranslateFormat);
+						long id = Convert.ToInt64(cellValue);
+						string itemText = Portal.CurrentInstance.Cache.GetItemText(id, value.TranslateFormat);
 						// Null values and ids with no cached text stay null in the text column.
 						if (!string.IsNullOrEmpty(itemText))
 						{
@@ -375,20 +375,20 @@ namespace Nortavex.Controls.Dashboard.DataSource
 			// Names are matched with LIKE, so wildcard characters in a name can match several
 			// rows.
 			StringBuilder stringBuilder = new StringBuilder("SELECT DataSource_Name, DataSource_DefinitionXML FROM tbw2DataSources WHERE");
-			int num = 0;
+			int nameCount = 0;
 			foreach (string name in names)
 			{
 				if (string.IsNullOrWhiteSpace(name))
 				{
 					throw new ArgumentOutOfRangeException("Datasource name cannot be empty");
 				}
-				if (num++ > 0)
+				if (nameCount++ > 0)
 				{
 					stringBuilder.Append(" OR");
 				}
 				stringBuilder.Append(" (DataSource_Name LIKE ").Append(BW2GlobalModule.CDBStr(name)).Append(")");
 			}
-			if (num == 0)
+			if (nameCount == 0)
 			{
 				throw new ArgumentOutOfRangeException("Datasource list requires at least one name");
 			}
@@ -396,9 +396,9 @@ namespace Nortavex.Controls.Dashboard.DataSource
 			// The number of rows must equal the number of names requested, so a missing,
 			// duplicated or wildcard-matched name throws. Rows come back in database order, not in
 			// the requested order.
-			if (table.RowCount != num)
+			if (table.RowCount != nameCount)
 			{
-				throw new InvalidOperationException($"Failed to load at least one Datasource by name. Excepted {num}, actually loaded {table.RowCount}");
+				throw new InvalidOperationException($"Failed to load at least one Datasource by name. Excepted {nameCount}, actually loaded {table.RowCount}");
 			}
 			List<QueryDefinition> list = new List<QueryDefinition>();
 			for (int i = 0; i < table.RowCount; i++)
