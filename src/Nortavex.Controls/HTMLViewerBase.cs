@@ -343,19 +343,19 @@ namespace Nortavex.Controls
 
 					if (element != null)
 						{
-						var tmp = element;
+						var currentElement = element;
 						int nTry = 3;
 
 						// Checks the clicked element and at most two ancestors (nTry 3) for an
 						// href, so clicks on text nested inside a link still open it.
-						while (tmp != null && nTry-- > 0)
+						while (currentElement != null && nTry-- > 0)
 							{
 							String link = String.Empty;
 
 							// Index 0 of OuterHtml is the tag's '<', so "> 0" accepts any
 							// occurrence of "href".
-							if (tmp.OuterHtml.IndexOf("href") > 0)
-								link = tmp.GetAttribute("href");
+							if (currentElement.OuterHtml.IndexOf("href") > 0)
+								link = currentElement.GetAttribute("href");
 
 							if (!String.IsNullOrEmpty(link))
 								{
@@ -412,7 +412,7 @@ namespace Nortavex.Controls
 								}
 							else
 								{
-								tmp = tmp.Parent;
+								currentElement = currentElement.Parent;
 								}
 							}
 						}
