@@ -722,12 +722,12 @@ namespace Nortavex.Controls
             }
             else if (propertyNameTemplate.EndsWith(CURRENTTLANGUAGE, StringComparison.InvariantCultureIgnoreCase))
             {
-                string tmp = propertyNameTemplate.Substring(0, propertyNameTemplate.Length - CURRENTTLANGUAGE.Length);
-                tmp += currentLanguageId;
+                string languagePropertyName = propertyNameTemplate.Substring(0, propertyNameTemplate.Length - CURRENTTLANGUAGE.Length);
+                languagePropertyName += currentLanguageId;
 
-                if (base.Container.BusinessItem.Properties.Exists(tmp))
+                if (base.Container.BusinessItem.Properties.Exists(languagePropertyName))
                 {
-                    propName = tmp;
+                    propName = languagePropertyName;
                 }
             }
             else if (propertyNameTemplate == "Caption_Current")
