@@ -68,8 +68,7 @@ namespace Nortavex.Controls.ListOfItems
 
     public object Evaluate(params object[] operands)
     {
-      var result = evaluateFunc(operands);
-      return result;
+      return evaluateFunc(operands);
     }
 
     /// <summary>

@@ -90,8 +90,7 @@ namespace Nortavex.Controls.MenuActions.MenuItem
         {
             if (menuItems.IsEmpty()) return item;
 
-            var result = GetItemByFullKey(menuItems, item.FullKey) ?? item;
-            return result;
+            return GetItemByFullKey(menuItems, item.FullKey) ?? item;
         }
 
         public IEnumerable<OblaTec.BW2Browser.Tools.MenuItem> GetChildren(OblaTec.BW2Browser.Tools.MenuItem menuItem) => menuItem?.GetChildren()?.GetMenuActions();
