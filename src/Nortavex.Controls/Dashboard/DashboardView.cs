@@ -71,7 +71,7 @@ namespace Nortavex.Controls.Dashboard
 				base.Host.ToolBar.Visible = false;
 				base.Host.StatusBar.Visible = false;
 				base.Host.get_Container("Settings").Visible = false;
-				((DashboardControl)(object)base.Host["DashboardControl1"]).OnFillToolbar += DashboardView_OnFillToolbar;
+				((DashboardControl)base.Host["DashboardControl1"]).OnFillToolbar += DashboardView_OnFillToolbar;
 			}
 			else
 			{
