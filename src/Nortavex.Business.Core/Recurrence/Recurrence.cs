@@ -403,14 +403,14 @@ namespace Nortavex.Business.Recurrence
         public bool Equals(Recurrence other)
         {
             // A null argument returns false before GetDifferences is called.
-            if ((object)other == null)
+            if (other == null)
                 return false;
             return (this.GetDifferences(other) == RecurrenceDifferences.None);
         }
 
         public virtual RecurrenceDifferences GetDifferences(object obj)
         {
-            if ((object)this == obj)
+            if (this == obj)
                 return RecurrenceDifferences.None;
 
             Recurrence other = obj as Recurrence;
