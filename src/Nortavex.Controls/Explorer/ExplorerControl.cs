@@ -379,16 +379,16 @@ namespace Nortavex.Controls.Explorer
                         }, true);
                     });
                     var item = tabPage.AddItem("  " + view.Text, control);
-                    ((DevExpress.XtraLayout.BaseLayoutItem)item).TextLocation = DevExpress.Utils.Locations.Right;
+                    item.TextLocation = DevExpress.Utils.Locations.Right;
                     item.TextAlignMode = DevExpress.XtraLayout.TextAlignModeItem.CustomSize;
-                    ((DevExpress.XtraLayout.BaseLayoutItem)item).TextToControlDistance = 10;
+                    item.TextToControlDistance = 10;
 
                     if (view.Info is UserNotificationsNotificationViewInfo)
                     {
                         var linkControl = new ClosedNotificationLinkControl(this.info.ClosedNotificationTranslation);
                         linkControl.HyperlinkClick += this.OnClosedNotificationLinkClick;
                         var linkItem = tabPage.AddItem();
-                        ((DevExpress.XtraLayout.BaseLayoutItem)linkItem).TextVisible = false;
+                        linkItem.TextVisible = false;
                         linkItem.Control = linkControl;
                         linkItem.ContentVertAlignment = DevExpress.Utils.VertAlignment.Bottom;
                         linkItem.ContentHorzAlignment = DevExpress.Utils.HorzAlignment.Near;

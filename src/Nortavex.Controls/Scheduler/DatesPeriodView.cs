@@ -248,7 +248,7 @@ namespace Nortavex.Controls.Scheduler
             // shows the same format when the field is not being edited.
             dateEdit.Properties.EditMask = Model.Layout.WithTime ? "G" : "d";
             dateEdit.Properties.ShowClear = true;
-            (dateEdit.Properties as RepositoryItemTextEdit).Mask.UseMaskAsDisplayFormat = true;
+            dateEdit.Properties.Mask.UseMaskAsDisplayFormat = true;
             // OnPropertyChanged writes the date into the model as soon as the value changes, not
             // when the field loses focus.
             dateEdit.DataBindings.Add("EditValue", Model.Item, propertyName, true, DataSourceUpdateMode.OnPropertyChanged);

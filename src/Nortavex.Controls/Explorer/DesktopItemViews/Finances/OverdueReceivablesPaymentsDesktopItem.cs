@@ -214,9 +214,9 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Finances
             // settings below take effect.
             item.LookAndFeel.Style = LookAndFeelStyle.UltraFlat;
             item.LookAndFeel.UseDefaultLookAndFeel = false;
-            ((RepositoryItemButtonEdit)item).TextEditStyle = TextEditStyles.DisableTextEditor;
-            ((RepositoryItem)item).BorderStyle = BorderStyles.NoBorder;
-            ((RepositoryItemButtonEdit)item).ButtonsStyle = BorderStyles.NoBorder;
+            item.TextEditStyle = TextEditStyles.DisableTextEditor;
+            item.BorderStyle = BorderStyles.NoBorder;
+            item.ButtonsStyle = BorderStyles.NoBorder;
         }
 
         /// <summary>

@@ -91,7 +91,7 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.MarketingAndSales
                 CustomUnboundColumnDataFunc = this.info.SummValueColDataFunc,
             });
 
-            ((BaseLayoutItem)this.cardView.View.Columns[1].LayoutViewField).Padding = new DevExpress.XtraLayout.Utils.Padding(
+            this.cardView.View.Columns[1].LayoutViewField.Padding = new DevExpress.XtraLayout.Utils.Padding(
                 this.info.ValueColumnsPaddings.Left,
                 this.info.ValueColumnsPaddings.Right,
                 this.info.ValueColumnsPaddings.Top,

@@ -88,7 +88,7 @@ namespace Nortavex.Controls.Explorer.DesktopItemViews.Organizer
             scheduler.DateNavigationBar.Panel.Controls.RemoveAt(0);
             scheduler.PopupMenuShowing += (sched, evargs) =>
             {
-                ((DXSubMenuItem)evargs.Menu).Items.Clear();
+                evargs.Menu.Items.Clear();
             };
 
             scheduler.Start = DateTime.Today;
