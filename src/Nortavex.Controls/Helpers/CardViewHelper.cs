@@ -95,7 +95,7 @@ namespace Nortavex.Controls.Helpers
                 int[] selectedRowHandels = view.GetSelectedRows();
                 // Rows are read from the view's selection, not only the card whose button was
                 // clicked, so one choice applies to every selected card.
-                List<TItem> itemsList = selectedRowHandels.Select(x => (TItem)(object)view.GetRow(x)).ToList();
+                List<TItem> itemsList = selectedRowHandels.Select(x => (TItem)view.GetRow(x)).ToList();
                 // Resetting the new value leaves the cell empty, so choosing the same action again
                 // raises the event again.
                 e.NewValue = null;
