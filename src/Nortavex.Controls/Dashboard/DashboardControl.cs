@@ -111,7 +111,7 @@ namespace Nortavex.Controls.Dashboard
             // designer previews are not narrowed by the toolbar selection.
             var filters = m_SwitchedToDesigner ? new QueryDefinitionFilters(null) : new QueryDefinitionFilters(_filterToolbar);
 
-            var e1 = new RefreshingData
+            var refreshingData = new RefreshingData
             {
                 Filters = filters,
                 DataSourceName = e.DataSource.Name,
@@ -119,12 +119,12 @@ namespace Nortavex.Controls.Dashboard
 
             // Handlers may supply the query definition and replace the filters; if none sets
             // Handled, the definition is loaded from the portal by the data source name.
-            Container.RaiseControlEvent(this, e1);
+            Container.RaiseControlEvent(this, refreshingData);
 
             QueryDefinition queryDefinition = null;
-            if (e1.Handled)
+            if (refreshingData.Handled)
             {
-                queryDefinition = e1.QueryDefinition;
+                queryDefinition = refreshingData.QueryDefinition;
             }
             else
             {
@@ -136,7 +136,7 @@ namespace Nortavex.Controls.Dashboard
                 m_QueryDefinitions.Add(e.DataSource.Name, queryDefinition);
             }
             
-            e.Data = queryDefinition.LoadDataTable(Application.Portal, e1.Filters);
+            e.Data = queryDefinition.LoadDataTable(Application.Portal, refreshingData.Filters);
         }
 
         void _filterToolbar_Resize(OblaTec.BW2Browser.Forms.Control sender, ref Point Position, ref Size Size)
@@ -375,16 +375,16 @@ namespace Nortavex.Controls.Dashboard
         private void LoadDashboardDefinition()
         {
 
-            var e1 = new LoadingDefinition();
+            var loadingDefinition = new LoadingDefinition();
 
-            Container.RaiseControlEvent(this, e1);
+            Container.RaiseControlEvent(this, loadingDefinition);
 
             string definition = null;
-            if (e1.Handled)
+            if (loadingDefinition.Handled)
             {
                 // A handled event's XML takes precedence over the record property; an empty
                 // definition leaves the current dashboard unchanged.
-                definition = e1.DefinitionXml;
+                definition = loadingDefinition.DefinitionXml;
             }
             else if (Container.BusinessItem != null && Container.BusinessItem.Properties.Exists(DefinitionPropertyName))
             {
