@@ -1586,11 +1586,11 @@ namespace Nortavex.Controls.ListOfItems.Grid
 						}
 						var key = dataRow[rowKeyFieldName];
 						DataRow row = null;
-						foreach (DataRow row1 in view.Select())
+						foreach (DataRow existingRow in view.Select())
 						{
-							if (row1[rowKeyFieldName].Equals(key))
+							if (existingRow[rowKeyFieldName].Equals(key))
 							{
-								row = row1;
+								row = existingRow;
 								break;
 							}
 						}
