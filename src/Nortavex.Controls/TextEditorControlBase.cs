@@ -211,7 +211,7 @@ namespace Nortavex.Controls
                 if (SearchGroupInfo.GetUpperBound(0) >= 0)
                 {
                     long itemID = 0L;
-                    MessageBoxButton outButton = 0;
+                    MessageBoxButton outButton = MessageBoxButton.OK;
                     var searchFilters = m_Prop.UserValidationRuleRecommendedFilters;
                     if (searchFilters != null)
                     {
