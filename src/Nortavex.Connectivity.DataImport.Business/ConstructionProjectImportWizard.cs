@@ -42,31 +42,31 @@ namespace Nortavex.Connectivity.DataImport
             {
                 {
                     ConstructionProjectImportFormatInfomanager.Id,
-                    2
+                    ConstructionProjectImportFormatType.Infomanager
                 },
                 {
                     ConstructionProjectImportFormatBaublatt.Id,
-                    3
+                    ConstructionProjectImportFormatType.Baublatt
                 },
                 {
                     ConstructionProjectImportFormatBindexis.Id,
-                    4
+                    ConstructionProjectImportFormatType.BIndexis
                 },
                 {
                     ConstructionProjectImportFormatiBau.Id,
-                    5
+                    ConstructionProjectImportFormatType.IBau
                 },
                 {
                     ConstructionProjectImportFormatOlmero.Id,
-                    6
+                    ConstructionProjectImportFormatType.Olmero
                 },
                 {
                     ConstructionProjectImportFormatBindexisNew.Id,
-                    7
+                    ConstructionProjectImportFormatType.BIndexisNew
                 },
                 {
                     ConstructionProjectImportFormatOlmeroNew.Id,
-                    8
+                    ConstructionProjectImportFormatType.OlmeroNew
                 }
             });
 
