@@ -47,14 +47,14 @@ namespace Nortavex.Controls.DateNavigator
 
             DayIntervalCollection copyOfSelection = base.CreateSelectedDaysCollection();
 
-            var d1 = new DateTime(copyOfSelection.Start.Year, copyOfSelection.Start.Month, 1);
+            var monthStart = new DateTime(copyOfSelection.Start.Year, copyOfSelection.Start.Month, 1);
             // Uses the Gregorian calendar, like the DateTime constructor that builds the
             // start date.
             int numberOfDaysInMonth = DateTime.DaysInMonth(copyOfSelection.Start.Year, copyOfSelection.Start.Month);
-            var d2 = new TimeInterval(d1, TimeSpan.FromDays(numberOfDaysInMonth)) ;
+            var wholeMonth = new TimeInterval(monthStart, TimeSpan.FromDays(numberOfDaysInMonth)) ;
 
             copyOfSelection.Clear();
-            copyOfSelection.Add(d2);
+            copyOfSelection.Add(wholeMonth);
             return copyOfSelection;
 
         }
