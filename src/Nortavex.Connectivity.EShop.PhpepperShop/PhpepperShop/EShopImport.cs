@@ -705,21 +705,21 @@ public class EShopImport : EShopBase, OblaTec.BusinessSuite.IEShopImport
         //total amount validation
         decimal totalImportAmount = default(decimal);
         // RECHNUNGSBETRAG is required and parsed with the invariant culture.
-        var x1 = orderElement.Element("RECHNUNGSBETRAG");
-        if (!decimal.TryParse(x1.Value, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out totalImportAmount))
-            throw new ArgumentException(string.Format("Cannot convert [{0}] to decimal for [{1}]", x1.Value, x1.Name.LocalName));
-        var x2 = orderElement.Element("WAEHRUNG_RUNDUNGSFAKTOR");
+        var totalAmountElement = orderElement.Element("RECHNUNGSBETRAG");
+        if (!decimal.TryParse(totalAmountElement.Value, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out totalImportAmount))
+            throw new ArgumentException(string.Format("Cannot convert [{0}] to decimal for [{1}]", totalAmountElement.Value, totalAmountElement.Name.LocalName));
+        var roundingFactorElement = orderElement.Element("WAEHRUNG_RUNDUNGSFAKTOR");
         // This initial value is always overwritten by TryParse. The element itself is required and
         // must parse.
-        decimal r = 0.05M;
-        if (!decimal.TryParse(x2.Value, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out r))
-            throw new ArgumentException(string.Format("Cannot convert [{0}] to decimal for [{1}]", x2.Value, x2.Name.LocalName));
+        decimal roundingFactor = 0.05M;
+        if (!decimal.TryParse(roundingFactorElement.Value, System.Globalization.NumberStyles.Number, System.Globalization.CultureInfo.InvariantCulture, out roundingFactor))
+            throw new ArgumentException(string.Format("Cannot convert [{0}] to decimal for [{1}]", roundingFactorElement.Value, roundingFactorElement.Name.LocalName));
         // Totals are compared only when the shop rounds the way the base currency does. For
         // example, a shop factor of 0.01 against 0.05 stops the order.
-        if (Settings.Currency.SalesAmountRounding != r)
+        if (Settings.Currency.SalesAmountRounding != roundingFactor)
         {
             throw new ArgumentException(String.Format("The shop has a currency rounding factor other than the base currency in Prime. " +
-                "Expected: {0:f4}, actual {1:f4}. Order amount validation failed.", Settings.Currency.SalesAmountRounding, r));
+                "Expected: {0:f4}, actual {1:f4}. Order amount validation failed.", Settings.Currency.SalesAmountRounding, roundingFactor));
         }
         // The shop total is rounded with the currency's sales rounding before comparing, so it
         // matches how the document total is rounded.
