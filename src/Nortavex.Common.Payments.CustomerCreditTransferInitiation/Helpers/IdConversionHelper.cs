@@ -21,12 +21,12 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Helpers
         {
             if (num.Length > 0)
             {
-                var s1 = num.Substring(0, num.Length - 1);
-                var s2 = num[num.Length - 1];
+                var digits = num.Substring(0, num.Length - 1);
+                var signDigit = num[num.Length - 1];
 
-                if (long.TryParse(s1, out id))
+                if (long.TryParse(digits, out id))
                 {
-                    switch (s2)
+                    switch (signDigit)
                     {
                         case '0':
                             id = id * (-1);
