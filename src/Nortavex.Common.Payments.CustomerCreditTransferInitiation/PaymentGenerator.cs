@@ -111,7 +111,7 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation
             // The totals cover all items. The control sum is formatted with the currency of the
             // first item, so it assumes the items share that currency's decimal places. Items must
             // not be empty, or First throws.
-            var x = new
+            var totals = new
             {
                 Count = payment.Count,
                 Sum = payment.Items.Sum(i => i.Amount),
@@ -121,13 +121,13 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation
                 TraceEventType.Verbose,
                 0,
                 "XmlDocument will contain {0} payments with total sum of {1:f2}",
-                x.Count,
-                x.Sum);
+                totals.Count,
+                totals.Sum);
 
             // NbOfTxs comes from payment.Count, not from counting Items, so the two must agree for
             // the header to match the instructions.
-            document.CstmrCdtTrfInitn.GrpHdr.NbOfTxs = x.Count.ToString();
-            document.CstmrCdtTrfInitn.GrpHdr.CtrlSum = x.Sum.ToString(GetAmountFormat(x.CurrencyCode), CultureInfo.InvariantCulture);
+            document.CstmrCdtTrfInitn.GrpHdr.NbOfTxs = totals.Count.ToString();
+            document.CstmrCdtTrfInitn.GrpHdr.CtrlSum = totals.Sum.ToString(GetAmountFormat(totals.CurrencyCode), CultureInfo.InvariantCulture);
             document.CstmrCdtTrfInitn.GrpHdr.CtrlSumSpecified = true;
 
             document.CstmrCdtTrfInitn.GrpHdr.InitgPty = new PartyIdentification135
