@@ -114,9 +114,9 @@ namespace Nortavex.Previews
                                                        .HasPermission(i.SecurityGroupGuid.Value.ToString(), ItemPermission.Read))
                                     .Select(i =>
                                             {
-                                                var x = this.GetPreviewer(i);
-                                                x.Init(this.dataProvider, i);
-                                                return x;
+                                                var previewer = this.GetPreviewer(i);
+                                                previewer.Init(this.dataProvider, i);
+                                                return previewer;
                                             })
                                     .ToDictionary(k => k, v => new Guid());
 
