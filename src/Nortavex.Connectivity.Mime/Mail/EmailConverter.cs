@@ -440,20 +440,17 @@ namespace Nortavex.Connectivity.Mime.Mail
 
 		public byte[] ConvertToBytes(long primeEmailId)
 		{
-			var result = ((IMailBeeConverter)this).ConvertToMailMessage(primeEmailId);
-			return result.GetMessageRawData();
+			return ((IMailBeeConverter)this).ConvertToMailMessage(primeEmailId).GetMessageRawData();
 		}
 
 		public byte[] ConvertToBytes(Email email)
 		{
-			var result = ((IMailBeeConverter)this).ConvertToMailMessage(email);
-			return result.GetMessageRawData();
+			return ((IMailBeeConverter)this).ConvertToMailMessage(email).GetMessageRawData();
 		}
 
 		public byte[] ConvertToBytes(CalendarEmail email)
 		{
-			var result = ((IMailBeeConverter)this).ConvertToMailMessage(email);
-			return result.GetMessageRawData();
+			return ((IMailBeeConverter)this).ConvertToMailMessage(email).GetMessageRawData();
 		}
 
 		string IMailBeeConverter.ConvertToBusinessItemAndSave(MailMessage message, IConverterPortalStorage storage, IEmailBuilder builder, long emailAccountId)
