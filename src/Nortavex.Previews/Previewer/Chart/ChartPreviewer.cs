@@ -37,10 +37,10 @@ namespace Nortavex.Previews.Previewer.Chart
         {
             string sql = DataProvider.GetSQL(ViewType.SQL);
             
-            var temp = await DataProvider.GetTableAsync(sql);
+            var table = await DataProvider.GetTableAsync(sql);
 
             // The table goes to the chart control as a plain DataTable.
-            return temp.GetDataTable("", false);
+            return table.GetDataTable("", false);
         }
     }
 }

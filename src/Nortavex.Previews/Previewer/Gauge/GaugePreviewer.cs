@@ -25,10 +25,10 @@ namespace Nortavex.Previews.Previewer.Gauge
         {
             string sql = DataProvider.GetSQL(ViewType.SQL);
 
-            var temp = (await DataProvider.GetTableAsync(sql)).GetTableRows();
+            var rows = (await DataProvider.GetTableAsync(sql)).GetTableRows();
 
             // Only the first row is used; an empty result falls back to MinValue below.
-            object result = temp.Select(i => i[ViewType.ValueFieldName]).FirstOrDefault();
+            object result = rows.Select(i => i[ViewType.ValueFieldName]).FirstOrDefault();
 
             // Convert.ToSingle throws if the value is DBNull or not numeric.
             return result == null ? ViewType.MinValue : Convert.ToSingle(result);
