@@ -318,18 +318,18 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Helpers
                     return "ErrorFormat";
                 }
 
-                string tmp;
+                string checkedDigits;
 
                 switch (fields[2].Length)
                 {
                     case 5:
                         // The mod-11 check covers everything after the leading "<" and its 2 check
                         // digits, with all separators removed.
-                        tmp = CodeLine.Replace(">", "").Replace("+", "").Replace(" ", "").Substring(3);
+                        checkedDigits = CodeLine.Replace(">", "").Replace("+", "").Replace(" ", "").Substring(3);
 
-                        if (StringHelper.IsNumeric(tmp))
+                        if (StringHelper.IsNumeric(checkedDigits))
                         {
-                            if (CodeLine.Substring(1, 2) != CheckDigitHelper.GetModulo11(tmp))
+                            if (CodeLine.Substring(1, 2) != CheckDigitHelper.GetModulo11(checkedDigits))
                             {
                                 return "ErrorCheckDigit";
                             }
@@ -341,11 +341,11 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Helpers
                         break;
 
                     case 9:
-                        tmp = fields[0].Substring(0, fields[0].Length - 1);
+                        checkedDigits = fields[0].Substring(0, fields[0].Length - 1);
 
-                        if (StringHelper.IsNumeric(tmp))
+                        if (StringHelper.IsNumeric(checkedDigits))
                         {
-                            if (CheckDigitHelper.GetModulo10(tmp) != fields[0].Substring(fields[0].Length - 1, 1))
+                            if (CheckDigitHelper.GetModulo10(checkedDigits) != fields[0].Substring(fields[0].Length - 1, 1))
                             {
                                 return "ErrorCheckDigitAmount";
                             }
@@ -355,11 +355,11 @@ namespace Nortavex.Common.Payments.CustomerCreditTransferInitiation.Helpers
                             return "ErrorFormat";
                         }
 
-                        tmp = fields[1].Substring(0, fields[1].Length - 1);
+                        checkedDigits = fields[1].Substring(0, fields[1].Length - 1);
 
-                        if (StringHelper.IsNumeric(tmp))
+                        if (StringHelper.IsNumeric(checkedDigits))
                         {
-                            if (CheckDigitHelper.GetModulo10(tmp) != fields[1].Substring(fields[1].Length - 1, 1))
+                            if (CheckDigitHelper.GetModulo10(checkedDigits) != fields[1].Substring(fields[1].Length - 1, 1))
                             {
                                 return "ErrorCheckDigitReference";
                             }
