@@ -232,9 +232,9 @@ Friend Class ServerEvents
                     Dim ev As ServerEvent = CType(m_EventTable(index2), ServerEvent)
                     If doWrite(index2 - index) Then Database.WriteTypeSpecific(fieldType(index1), ev(index1), bw)
                     If ev.ServerEvent_Destination_ID = Long.MaxValue OrElse ev.ServerEvent_Destination_ID = user_id OrElse ev.ServerEvent_Destination_ID = session_id Then
-                        If ev.ServerEvent_Type_ID = 4 Then
+                        If ev.ServerEvent_Type_ID = ServerEventEnum.LogoutEvent Then
                             hasSessionEvent = True
-                        ElseIf ev.ServerEvent_Type_ID = 7 AndAlso ev.ServerEvent_Destination_ID <> Long.MaxValue Then
+                        ElseIf ev.ServerEvent_Type_ID = ServerEventEnum.ImmediateShutdownEvent AndAlso ev.ServerEvent_Destination_ID <> Long.MaxValue Then
                             hasSessionEvent = True
                         End If
                     End If
@@ -249,9 +249,9 @@ Friend Class ServerEvents
                 For index1 = index To m_EventTable.Count - 1
                     Dim ev As ServerEvent = CType(m_EventTable(index1), ServerEvent)
                     If ev.ServerEvent_Destination_ID = Long.MaxValue OrElse ev.ServerEvent_Destination_ID = user_id OrElse ev.ServerEvent_Destination_ID = session_id Then
-                        If ev.ServerEvent_Type_ID = 4 Then
+                        If ev.ServerEvent_Type_ID = ServerEventEnum.LogoutEvent Then
                             m_Application.RemoveSession(ev.ServerEvent_Session_ID)
-                        ElseIf ev.ServerEvent_Type_ID = 7 AndAlso ev.ServerEvent_Destination_ID <> Long.MaxValue Then
+                        ElseIf ev.ServerEvent_Type_ID = ServerEventEnum.ImmediateShutdownEvent AndAlso ev.ServerEvent_Destination_ID <> Long.MaxValue Then
                             m_Application.RemoveSession(ev.ServerEvent_Destination_ID)
                         End If
                     End If
@@ -358,7 +358,7 @@ Friend Class ServerEvents
 
                         ' Type 8 triggers a browser file upload. A repeated error message is
                         ' logged only once.
-                        If newEvent.ServerEvent_Type_ID = 8 Then
+                        If newEvent.ServerEvent_Type_ID = ServerEventEnum.StartingUpEvent Then
                             Try
                                 m_Portal.UploadBrowserFiles()
                             Catch ex As Exception
@@ -369,7 +369,7 @@ Friend Class ServerEvents
                                     Application.log(ex.StackTrace)
                                 End If
                             End Try
-                        ElseIf newEvent.ServerEvent_Type_ID >= &H8000 AndAlso newEvent.ServerEvent_Type_ID <= &H83FF Then
+                        ElseIf newEvent.ServerEvent_Type_ID >= ServerEventEnum.ServiceNotificationOut AndAlso newEvent.ServerEvent_Type_ID <= ServerEventEnum.LastServiceNotificationOut Then
                             identicalEvent = False
                         End If
 
