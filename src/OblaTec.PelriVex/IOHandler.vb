@@ -138,7 +138,7 @@ Public Class IOHandler
                 Dim message_id As Byte = msgIn.ReadByte()
                 HandleRequest(msgIn, msgOut, sess, message_id, reqID)
                 Dim bmsgOutArray() As Byte = Nothing
-                If message_id = 21 Then
+                If message_id = BW2Global.Transport.MessageID.DBScriptMessageCompressResponseID Then
                     Using ms As MemoryStream = New MemoryStream()
                         Using gzip As GZipStream = New GZipStream(ms, CompressionMode.Compress, True)
                             bmsgOut.Position = 0
