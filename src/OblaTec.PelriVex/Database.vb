@@ -404,7 +404,7 @@ Friend Class Database
                                 bkr.ReadInt32()
                             Next
                         Case Global.OblaTec.BW2Global.DataTypeEnum.tDouble
-                            v = CType(bkr.ReadDouble(), Double)
+                            v = bkr.ReadDouble()
                             For r = 1 To rows - 1
                                 bkr.ReadDouble()
                             Next

@@ -1598,7 +1598,7 @@ Public Class IOHandler
                 End If
                 sg.CloseDataReader()
 
-                msgOut.Write(CInt(1))
+                msgOut.Write(1)
                 msgOut.Write(ServerVersion)
 
                 Dim dboid As Long = portal2.GuidToBOID(sg, "a7c63bd7-ce6a-40c9-825c-220ea34903b1") ' bwfcClientEntryFiles 

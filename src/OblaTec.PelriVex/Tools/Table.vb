@@ -206,7 +206,7 @@ Namespace Tools
         Public Function GetStreamRowBytes() As Byte()
             Dim MemoryStream As New MemoryStream
             Dim Writer As New BinaryWriter(MemoryStream)
-            Writer.Write(CType(0, Int32))
+            Writer.Write(0)
             WriteToBinaryWriter(Writer)
             GetStreamRowBytes = MemoryStream.ToArray()
             Writer.Close()
