@@ -149,14 +149,14 @@ Public Class DBScript
 
 	Private Sub ScriptCmd_Begin(ByRef s As String, ByRef arg1 As String, ByRef arg2 As String, ByRef msgOut As BinaryWriter, ByRef currentStm As String, ByRef delayedStms As ArrayList, ByRef delayedSelects As ArrayList)
 		Dim td As Object = transactionDepth(currentStorageGroupName)
-		Dim td2 As Integer = 1
+		Dim newDepth As Integer = 1
 		If Not (td Is Nothing) Then
-			td2 = td2 + CInt(td)
+			newDepth = newDepth + CInt(td)
 		Else
 			currentStorageGroup.Begin()
 			openTransactions.Add(currentStorageGroupName, currentStorageGroup)
 		End If
-		transactionDepth(currentStorageGroupName) = td2
+		transactionDepth(currentStorageGroupName) = newDepth
 	End Sub
 
 	''' <remarks>COMMIT; arg1 and arg2 are not used</remarks>
