@@ -185,15 +185,15 @@ Public Class IOHandler
                 bmsgOut = New MemoryStream()
                 msgOut = New BinaryWriter(bmsgOut)
                 msgOut.Write(CByte(1))
-                Dim ex3 = ex
-                If TypeOf ex3 Is TargetInvocationException Then ' Reflection Exceptions
-                    ex3 = ex.InnerException
+                Dim reported = ex
+                If TypeOf reported Is TargetInvocationException Then ' Reflection Exceptions
+                    reported = ex.InnerException
                 End If
-                msgOut.Write(If(ex3.Message, ""))
-                msgOut.Write(If(ex3.StackTrace, ""))
-                If TypeOf (ex3) Is PelriVexException Then
-                    msgOut.Write(If(CStr(CType(ex3, PelriVexException).Mark), ""))
-                    msgOut.Write(CType(ex3, PelriVexException).SqlErrorCode)
+                msgOut.Write(If(reported.Message, ""))
+                msgOut.Write(If(reported.StackTrace, ""))
+                If TypeOf (reported) Is PelriVexException Then
+                    msgOut.Write(If(CStr(CType(reported, PelriVexException).Mark), ""))
+                    msgOut.Write(CType(reported, PelriVexException).SqlErrorCode)
                 Else
                     msgOut.Write("")
                     msgOut.Write(0)
