@@ -637,28 +637,28 @@ Public Class ChartAxes
             ' With one digit, CInt(0.1) is 0, so Power2 is 0. The one-digit path never uses it,
             ' because any value Mod 1 is 0.
             Dim Power2 As Integer = 5 * CInt(Math.Pow(10, NoDigits - 2))
-            Dim ResTemp As Integer = 0
+            Dim ScaleTop As Integer = 0
 
             Dim Quotient As Integer = TheMax \ Power1
             Dim [Rem] As Integer = TheMax Mod Power1
 
             If [Rem] > 0 Then
                 If [Rem] < Power2 Then
-                    ResTemp = Quotient * Power1 + Power2
+                    ScaleTop = Quotient * Power1 + Power2
                 Else
-                    ResTemp = (Quotient + 1) * Power1
+                    ScaleTop = (Quotient + 1) * Power1
                 End If
             Else
                 If NoDigits = 1 Then
-                    ResTemp = TheMax + 1
+                    ScaleTop = TheMax + 1
                 ElseIf Power1 = TheMax Then
-                    ResTemp = TheMax
+                    ScaleTop = TheMax
                 Else
-                    ResTemp = (Quotient + 1) * Power1
+                    ScaleTop = (Quotient + 1) * Power1
                 End If
             End If
 
-            Return ResTemp
+            Return ScaleTop
         End Function
 
         ''' <summary>
