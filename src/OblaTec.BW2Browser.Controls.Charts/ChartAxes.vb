@@ -872,9 +872,9 @@ Public Class ChartAxes
             Dim count As Integer = 0
 
             For i As Integer = 0 To m_Nodes.Count - 1
-                Dim temp As Object = String.Join("_", CType(Node(i).Value, ArrayList).GetRange(0, ColumnIndex + 1).ToArray())
+                Dim nodeKey As Object = String.Join("_", CType(Node(i).Value, ArrayList).GetRange(0, ColumnIndex + 1).ToArray())
 
-                If Value.Equals((temp)) Then
+                If Value.Equals((nodeKey)) Then
                     If startI = -1 Then
                         startI = i
                     End If
