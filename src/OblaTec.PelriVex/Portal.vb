@@ -364,10 +364,10 @@ Friend Class Portal
                                 fn = "/Data/Objects/" & Me.Guid.ToLower(System.Globalization.CultureInfo.InvariantCulture) & fn.Substring(t)
                             End If
                         End If
-                        Dim t2 As Boolean = (CInt(p("CurrentFileType")) = 3)
+                        Dim isServerDll As Boolean = (CInt(p("CurrentFileType")) = 3)
                         ' Rows without a second stream carry no file data and are skipped.
                         If dbr.IsDBNull(1) Then
-                        ElseIf t2 = True AndAlso Not vcupdate.ContainsKey(fn.ToLower(System.Globalization.CultureInfo.InvariantCulture)) Then
+                        ElseIf isServerDll = True AndAlso Not vcupdate.ContainsKey(fn.ToLower(System.Globalization.CultureInfo.InvariantCulture)) Then
                             ' When the disk version is known and CompareVersions returns zero
                             ' or less against the database version, the file on disk is kept
                             ' and its version carried over.
