@@ -1287,7 +1287,7 @@ GROUP BY DATEADD(DAY, DATEDIFF(DAY, 0,ServerStatistic_Date), 0), ServerStatistic
             ' the sum of their processor counts.
             Dim dbr2 = sg.GetDataReader("SELECT ServerInfo_ServerName, ServerInfo_Processors FROM tpelriVexInfos")
             Dim ipinfo As String = ""
-            Dim cp2 As Integer = 0
+            Dim totalProcessors As Integer = 0
             Do Until dbr2.Read = False
                 If ipinfo <> "" Then
                     ipinfo &= vbNewLine
@@ -1300,11 +1300,11 @@ GROUP BY DATEADD(DAY, DATEDIFF(DAY, 0,ServerStatistic_Date), 0), ServerStatistic
                 If String.Equals(Environment.MachineName, ip, StringComparison.InvariantCultureIgnoreCase) AndAlso CBool(Me.Item("FileServer.IsFileServer")) Then
                     ipinfo &= " (IsFileServer)"
                 End If
-                cp2 += CInt(dbr2.GetValue(1))
+                totalProcessors += CInt(dbr2.GetValue(1))
             Loop
             sg.CloseDataReader()
             m_ServerInfo = ipinfo
-            m_CurrentProcessors = cp2
+            m_CurrentProcessors = totalProcessors
         Catch exx As Exception 'need to make sure this function does not throw an exception
             BW2Global.Application.logError(exx.Message & vbNewLine & exx.StackTrace)
         End Try
