@@ -1498,7 +1498,6 @@ Public Class IOHandler
             Dim clientstrm As Hashtable
             Dim filename As String
             Dim ftype As Integer
-            Dim b() As Byte
 
             Try
                 Do While oData.Read
@@ -1525,8 +1524,7 @@ Public Class IOHandler
                             dfi.Version = CStr(clientstrm("CurrentSolutionVersion"))
                             dfi.Filename = filename
                             BW2Global.Application.log("Downloading file: " & filename & " " & CStr(clientstrm("CurrentSolutionVersion")))
-                            b = CType(businesssolution("CurrentFileData"), Byte())
-                            Return b
+                            Return CType(businesssolution("CurrentFileData"), Byte())
                         End If
                     End If
                 Loop
