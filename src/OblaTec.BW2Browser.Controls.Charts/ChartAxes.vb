@@ -329,14 +329,14 @@ Public Class ChartAxes
             For i As Integer = 0 To m_Nodes.Count - 1
                 Dim myList As ArrayList = CType(Node(i).Value, ArrayList)
 
-                Dim IsEqual As Integer = 0
+                Dim EqualCount As Integer = 0
                 For j As Integer = 0 To myList.Count - 1
                     If myList(j).Equals(ValueList(j)) Then
-                        IsEqual += 1
+                        EqualCount += 1
                     End If
                 Next
 
-                If IsEqual = myList.Count Then
+                If EqualCount = myList.Count Then
                     Return i
                 End If
             Next
@@ -906,14 +906,14 @@ Public Class ChartAxes
         Private Function IsContain(ByVal Value As ArrayList) As Boolean
             For Each item As Node In m_Nodes
                 Dim val As ArrayList = CType(item.Value, ArrayList)
-                Dim IsEqual As Integer = 0
+                Dim EqualCount As Integer = 0
                 For i As Integer = 0 To val.Count - 1
                     If val(i).Equals(Value(i)) Then
-                        IsEqual += 1
+                        EqualCount += 1
                     End If
                 Next
 
-                If IsEqual = val.Count Then
+                If EqualCount = val.Count Then
                     'gasit
                     Return True
                 End If
