@@ -343,7 +343,7 @@ namespace DevExpress.XtraBars.Navigation
         public bool IsMain { get; set; }
 
         /// <summary>Where the pane shows this button (null while it is not shown).</summary>
-        internal TileNavButtonViewInfo ViewInfo => (Owner?.ViewInfo as TileNavPaneViewInfo)?.ButtonList.FirstOrDefault(b => b.Element == this);
+        internal TileNavButtonViewInfo ViewInfo => Owner?.ViewInfo?.ButtonList.FirstOrDefault(b => b.Element == this);
 
         internal TileNavPane Owner => ToolStripItem?.Owner as TileNavPane;
     }
