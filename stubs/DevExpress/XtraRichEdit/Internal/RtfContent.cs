@@ -86,8 +86,7 @@ namespace DevExpress.XtraRichEdit.Internal
 			if (!IsRtf(source))
 				throw new FormatException("The document is not in RTF format.");
 			int pos = source.IndexOf('{') + 1;
-			var group = ParseGroup(source, ref pos);
-			return group;
+			return ParseGroup(source, ref pos);
 		}
 
 		private static RtfNode ParseGroup(string s, ref int pos)
