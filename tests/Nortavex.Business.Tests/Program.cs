@@ -45,7 +45,7 @@ namespace Nortavex.Business.Tests
 		{
 			var infos = joined.Value.ConfigurationInfo.BusinessObjectInfos;
 			if (infos.Exists(guid))
-				return (OblaTec.BW2Browser.Infos.BusinessObjectInfo)infos[guid];
+				return infos[guid];
 			var id = joined.Value.GetItemIDbyGUID(guid);
 			var boi = (OblaTec.BW2Browser.Infos.BusinessObjectInfo)typeof(OblaTec.BW2Browser.Infos.BusinessObjectInfo)
 				.GetConstructors(BindingFlags.NonPublic | BindingFlags.Instance).Single(c => c.GetParameters().Length == 4).Invoke(new object[] { infos, id, guid, 1L });
