@@ -93,9 +93,9 @@ namespace DevExpress.XtraBars.Navigation
                 menu.Items.Add(new NavigationMenuItem(group.Caption, (s, e) => client.ActiveGroup = current));
             }
 
-            var e2 = new NavigationBarPopupMenuShowingEventArgs(menu);
-            PopupMenuShowing?.Invoke(this, e2);
-            if (!e2.Cancel && menu.Items.Count > 0)
+            var showing = new NavigationBarPopupMenuShowingEventArgs(menu);
+            PopupMenuShowing?.Invoke(this, showing);
+            if (!showing.Cancel && menu.Items.Count > 0)
             {
                 menu.ToContextMenuStrip().Show(this, mea.Location);
             }
