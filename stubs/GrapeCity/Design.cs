@@ -191,7 +191,7 @@ namespace GrapeCity.ActiveReports.Design
                     Changed(LayoutChangeType.Add, null); return;
                 default:
                     // Formatting, spacing and file actions need the layout surface, which this
-                    // stand-in does not draw yet.
+                    // stand-in does not draw.
                     throw new NotSupportedException("Designer action " + action + " is not available in this stand-in.");
             }
         }
