@@ -5,9 +5,10 @@ The mapping is the set of tables under "## Enum member names" in ../BUILD-NOTES.
 enum: a row lists 016's names and the member they stand for). Run from anywhere; rewrites the
 .vb files of the part in place and prints how many references it changed per enum.
 
-Without arguments the first-round tables are applied to every `Enum.Name` reference. With
-`--errors BUILDLOG` every table is applied only where the compiler reported "'Name' is not a member
-of 'X.Enum'" (BC30456), so enums whose short names recur elsewhere are left alone.
+Without arguments the tables above "Applied only where the compiler names the enum" are applied to
+every `Enum.Name` reference. With `--errors BUILDLOG` every table is applied only where the compiler
+reported "'Name' is not a member of 'X.Enum'" (BC30456), so enums whose short names recur elsewhere
+are left alone.
 """
 import os, re, sys, collections
 
@@ -27,7 +28,7 @@ def read_tables(second_round=True):
     part = text.split("## Enum member names", 1)[1]
     part = re.split(r"\n## ", part, 1)[0]
     if not second_round:
-        part = part.split("### Second round", 1)[0]
+        part = part.split("### Applied only where the compiler names the enum", 1)[0]
     tables = collections.defaultdict(dict)
     enum = None
     for line in part.split("\n"):
