@@ -14,13 +14,10 @@ namespace Nortavex.Business.eBilling
 
         protected override void OnCreate()
         {
-            // The numeric data-type values are cast straight to the framework enum, so which kind
-            // each number means comes from BusinessPropertyDataTypeEnum. Both id fields share one
-            // type, and both credential fields share another.
-            base.Properties.Add("EBillServiceLoginForm_Company_ID", (BusinessProperty.BusinessPropertyDataTypeEnum)5, true, default(PropertyInfo.ContentType), 0);
-            base.Properties.Add("EBillServiceLoginForm_EBillProvider_Dimension_ID", (BusinessProperty.BusinessPropertyDataTypeEnum)5, true, default(PropertyInfo.ContentType), 0);
-            base.Properties.Add("EBillServiceLoginForm_Username", (BusinessProperty.BusinessPropertyDataTypeEnum)1, true, default(PropertyInfo.ContentType), 0);
-            base.Properties.Add("EBillServiceLoginForm_Password", (BusinessProperty.BusinessPropertyDataTypeEnum)1, true, default(PropertyInfo.ContentType), 0);
+            base.Properties.Add("EBillServiceLoginForm_Company_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, true, default(PropertyInfo.ContentType), 0);
+            base.Properties.Add("EBillServiceLoginForm_EBillProvider_Dimension_ID", BusinessProperty.BusinessPropertyDataTypeEnum.tID, true, default(PropertyInfo.ContentType), 0);
+            base.Properties.Add("EBillServiceLoginForm_Username", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, default(PropertyInfo.ContentType), 0);
+            base.Properties.Add("EBillServiceLoginForm_Password", BusinessProperty.BusinessPropertyDataTypeEnum.tString, true, default(PropertyInfo.ContentType), 0);
         }
 
         #endregion
