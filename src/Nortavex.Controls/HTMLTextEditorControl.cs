@@ -546,7 +546,7 @@ namespace Nortavex.Controls {
 
 
 		/// <summary>
-		/// Octennes just after property value has been changed
+		/// Occurs just after property value has been changed
 		/// </summary>
 		/// <param name="sender">The source of the event</param>
 		/// <param name="OldValue"></param>
@@ -1583,7 +1583,7 @@ namespace Nortavex.Controls {
         }
 
 		/// <summary>
-		/// Octennes just when control showing, this is editor fix for appearance errors what occurs when when showing.
+		/// Occurs just when control showing, this is editor fix for appearance errors what occurs when when showing.
 		/// </summary>
 		protected override void OnAppear(bool firsttime)
 		{
