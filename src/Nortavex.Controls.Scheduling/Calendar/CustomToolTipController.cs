@@ -59,7 +59,7 @@ namespace Nortavex.Controls.Calendar
       var preparationMinute = sourceItem.Preparation;
       var postprocessingMinute = sourceItem.Postprocessing;
 
-      // В ORG-4747 просили, чтобы подготовительное и заключительное не пропадало из подсказки при изменении.
+      // Просили, чтобы подготовительное и заключительное не пропадало из подсказки при изменении.
       // Поэтому такие расчеты вместо просто appointment.
       var startWorkTime = appointment.Start.AddMinutes(preparationMinute);
       var endWorkTime = appointment.End.AddMinutes(-postprocessingMinute);
