@@ -60,4 +60,17 @@ Public Class BusinessItemTests
         Assert.Equal("255,10,20,30", CStr(t.GetValue(0, "Task_Colour")))
     End Sub
 
+    ''' <summary>
+    ''' A placeholder resolved from the item cache goes into SQL text with its quote doubled, so a
+    ''' cached name like O'Neil stays one SQL literal.
+    ''' </summary>
+    <Fact>
+    Public Sub ReplaceSQL_DoublesTheQuoteOfACachedValue()
+        LoggedInPortal.Begin()
+        LoggedInPortal.Cached("b7e5a0c2-0048-4e11-9d1f-000000017201", 17201, 4801, "b7e5a0c2-0048-4e11-9d1f-000000004801", "Customer_Name", "O'Neil")
+        Dim bi = LoggedInPortal.OpenedItem(17100, 5)
+        Dim replacements As New Hashtable From {{"Item_ID", 4801L}}
+        Assert.Equal("WHERE Name = 'O''Neil'", bi.ReplaceSQL("WHERE Name = '[{Customer_Name}]'", True, replacements))
+    End Sub
+
 End Class
