@@ -29,5 +29,14 @@ namespace Nortavex.CPortalIntegration.Tests
             Assert.False(reader.Enabled);
             Assert.Equal("Document_Priority_Dimension_ID:LoadActiveDimension", Describe(reader.ChildActionsData.First()));
         }
+
+        [Fact]
+        public void ViewingAFileCopyIsEnabledForAUserWhoMayOnlyViewTheDocument()
+        {
+            var viewOnly = DocumentOperations.View | DocumentOperations.ViewData;
+
+            Assert.True(new ShowFileContentCommand(viewOnly).Enabled);
+            Assert.False(new EditCommand(viewOnly).Enabled);
+        }
     }
 }

@@ -20,8 +20,8 @@ namespace Nortavex.CPortalIntegration.DocumentManagement.Commands
             PictureKey = "genpreview";
             Tooltip = "FileOpenCopy";
             VisibilityModes = CommandVisibilityModes.FormActions | CommandVisibilityModes.FormToolbar | CommandVisibilityModes.ContextMenu | CommandVisibilityModes.Ribbon;
-            // Requires EditData, not ViewData, even though it only views.
-            Enabled = documentOperations.HasFlag(DocumentOperations.EditData);
+            // Needs ViewData only, like Print and Save As, which also work on a local copy.
+            Enabled = documentOperations.HasFlag(DocumentOperations.ViewData);
             Level = 2;
         }
 
