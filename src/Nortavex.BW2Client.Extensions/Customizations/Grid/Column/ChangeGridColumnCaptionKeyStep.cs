@@ -19,7 +19,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column {
         }
 
         /// <summary>
-        /// An empty current caption key also counts as applied, and the comparison ignores case.
+        /// Applied when the current caption key equals the target, ignoring case; null and empty
+        /// count as the same, so an empty key is applied only when the target is empty too.
         /// </summary>
         protected override bool IsApplied(IUpdatableGridColumnInfo column) {
             return column.CaptionKey.EmptyOrEqual(captionKey,  StringComparison.InvariantCultureIgnoreCase);
