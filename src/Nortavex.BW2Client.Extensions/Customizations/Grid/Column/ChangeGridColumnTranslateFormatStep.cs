@@ -46,8 +46,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column
 
         protected override bool IsApplied(IUpdatableGridColumnInfo column)
         {
-            // An empty format on the column also counts as applied, so a format cleared by the
-            // platform does not fail the check.
+            // Applied when the column's format equals the target, ignoring case; null and empty
+            // count as the same, so an empty format is applied only when the target is empty too.
             return column.TranslateFormat.EmptyOrEqual(translateFormat, StringComparison.InvariantCultureIgnoreCase);
         }
 

@@ -50,8 +50,8 @@ namespace Nortavex.BW2Client.Extensions.Customizations.Grid.Column {
         }
 
         /// <summary>
-        /// Counts as applied when the current format is empty or equals the target ignoring case,
-        /// so an empty format is never overwritten by a rerun.
+        /// Counts as applied when the current format equals the target ignoring case; null and
+        /// empty count as the same, so an empty format is applied only when the target is empty too.
         /// </summary>
         protected override bool IsApplied(IUpdatableGridColumnInfo column) {
             return column.get_ValueFormat(true).EmptyOrEqual(valueFormat, StringComparison.InvariantCultureIgnoreCase);
