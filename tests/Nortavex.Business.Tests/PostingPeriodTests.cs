@@ -24,5 +24,17 @@ namespace Nortavex.Business.Tests
             Assert.True(service.HasPermission(PostingPeriodPermissions.GeneralLedger, new DateTime(2026, 3, 30, 10, 0, 0), new DateTime(2026, 3, 31, 9, 0, 0), 2, 3));
             Assert.False(service.HasPermission(PostingPeriodPermissions.GeneralLedger, new DateTime(2026, 3, 31, 10, 0, 0), new DateTime(2026, 4, 1, 9, 0, 0), 2, 3));
         }
+
+        // The user has no posting period rows at all, and company 4 has no sites in the cache:
+        // asked without a site, as the ledger transfer asks for each company, he may not post.
+        [Fact]
+        public void UserWithoutRowsMayNotPostToACompanyWithoutSites()
+        {
+            Program.Join();
+            var service = ContainerFactory.GetItem<PostingPeriodPermissionService>();
+
+            Assert.False(service.HasPermission(PostingPeriodPermissions.GeneralLedger, new DateTime(2026, 3, 2), 4));
+            Assert.False(service.HasPermission(PostingPeriodPermissions.GeneralLedger, new DateTime(2026, 3, 2), new DateTime(2026, 3, 3), 4, 0));
+        }
     }
 }

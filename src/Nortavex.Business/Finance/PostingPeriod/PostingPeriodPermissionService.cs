@@ -70,8 +70,7 @@ namespace Nortavex.Business.Finance.PostingPeriod
 
         /// <summary>
         /// With no site given, either a company-wide right or a right for every site of the company
-        /// will do. A company with no cached sites passes the second test, because All on an empty
-        /// set is true.
+        /// will do. A company with no cached sites needs the company-wide right.
         /// </summary>
         private bool HasPermission(PostingPeriodPermissions permission, IEnumerable<PostingPeriodPermissionData> userPermissions, DateTime date, long companyId, long companySiteId)
         {
@@ -81,7 +80,7 @@ namespace Nortavex.Business.Finance.PostingPeriod
             }
 
             return HasPermissionInner(permission, userPermissions, date, companyId, 0) 
-                || companySites[companyId].All(x => HasPermissionInner(permission, userPermissions, date, companyId, x));
+                || (companySites[companyId].Any() && companySites[companyId].All(x => HasPermissionInner(permission, userPermissions, date, companyId, x)));
         }
 
         /// <summary>
