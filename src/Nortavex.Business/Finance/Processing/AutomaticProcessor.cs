@@ -89,11 +89,12 @@ namespace Nortavex.Business.Finance.Processing
                 return;
             }
 
-            // Opened for edit outside the try, so a failure to open propagates out of the catch in
-            // Process and escapes it.
-            var bo = Portal.OpenItem(item.FinancialStatementItemId, BusinessItem.OpenStyle.OpenForWrite, null);
+            // Opened for edit inside the try, so a failure to open is logged like a failed save
+            // and does not escape the catch in Process.
+            BusinessItem bo = null;
             try
             {
+                bo = Portal.OpenItem(item.FinancialStatementItemId, BusinessItem.OpenStyle.OpenForWrite, null);
                 string message = bo.Properties["FinancialStatementItem_ErrorMessage"].ValueAsString;
                 string newMessage = exception.Message;
                 if(!string.IsNullOrEmpty(message))
