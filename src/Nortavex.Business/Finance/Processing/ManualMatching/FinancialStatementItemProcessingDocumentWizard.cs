@@ -433,6 +433,13 @@ namespace Nortavex.Business.Finance.Processing.ManualMatching
 
 		private void UpdateAddBuilderMenu()
 		{
+			// Without a loaded statement line (no id given, or the load failed) there is nothing
+			// to build menus for, and the menus are left as they are.
+			if (FinancialStatementItem == null)
+			{
+				return;
+			}
+
 			// Only CRDT transactions get the credit menus. Every other transaction type falls back
 			// to the debit menus.
 			if (FinancialStatementItem.TransactionType == BankTransactionType.Credit)
