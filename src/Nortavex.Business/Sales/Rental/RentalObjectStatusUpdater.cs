@@ -63,9 +63,10 @@ AND NOT EXISTS (
             // still processed.
             foreach (var rentalObject in rentalObjectsToUpdate)
             {
-                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.OpenForWrite);
+                Business.CustomerServices.Rental.RentalObject item = null;
                 try
                 {
+                    item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.OpenForWrite);
                     item.SetStatusOnPauseStart();
 
                     trace.Information($"Changing status of rental object [{portal.Cache.GetItemTextMedium(rentalObject.RentalObjectId)}] from [{portal.Cache.GetItemTextMedium(rentalObject.RentalObjectStatusId)}] to [{portal.Cache.GetItemTextMedium(item.StatusId)}]. Rental note [{rentalObject.RentalNoteNumber}] is paused from [{rentalObject.PauseStart:yyyy-MM-dd HH:mm}] to [{rentalObject.PauseEnd:yyyy-MM-dd HH:mm}]");
@@ -103,9 +104,10 @@ AND NOT EXISTS (
             // Uses the same per-object failure handling as the start pass.
             foreach (var rentalObject in rentalObjectsToUpdate)
             {
-                var item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.OpenForWrite);
+                Business.CustomerServices.Rental.RentalObject item = null;
                 try
                 {
+                    item = portal.OpenTypedItem<Business.CustomerServices.Rental.RentalObject>(rentalObject.RentalObjectId, CustomerServiceObjects.RentalObject.Id, BusinessItem.OpenStyle.OpenForWrite);
                     item.SetStatusOnPauseEnd();
 
                     trace.Information($"Changing status of rental object [{portal.Cache.GetItemTextMedium(rentalObject.RentalObjectId)}] from [{portal.Cache.GetItemTextMedium(rentalObject.RentalObjectStatusId)}] to [{portal.Cache.GetItemTextMedium(item.StatusId)}]. Rental note [{rentalObject.RentalNoteNumber}]");
