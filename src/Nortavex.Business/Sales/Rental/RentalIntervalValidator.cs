@@ -51,7 +51,7 @@ JOIN terpSalesDocuments ON SalesDocument_ID = RentalDocument_ID AND SalesDocumen
 WHERE RentalPause_RentalDocument_ID = {7}
 OR (
   RentalPause_DateStart <= {8} 
-  AND RentalPause_DateEnd >= {9}
+  AND COALESCE(RentalPause_DateEnd, RentalDocument_DateIn) >= {9}
 )";
 
 			#endregion
