@@ -60,10 +60,24 @@ namespace Nortavex.Business.Sales.Contracts
             return ConvertDocuments(new[] { Difference.DocumentId }, null, null);
         }
 
+        protected override void AddDefaultHandlers()
+        {
+            base.AddDefaultHandlers();
+
+            this.AfterCreateDocumentDelegate += AfterDocumentCopy_ContractToInvoice;
+        }
+
+        protected override void RemoveDefaultHandlers()
+        {
+            this.AfterCreateDocumentDelegate -= AfterDocumentCopy_ContractToInvoice;
+
+            base.RemoveDefaultHandlers();
+        }
+
         /// <summary>
         /// Fills invoice header data from the contract version once the document has been copied.
         /// </summary>
-        private void AfterDocumentCopy_ContractToInvoice(DocumentBase tbi, DocumentBase sbi)
+        private void AfterDocumentCopy_ContractToInvoice(OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase tbi, OblaTec.BusinessSuite.SalesPurchaseBase.Documents.DocumentBase sbi)
         {
             var contractVersion = (ContractVersion)sbi;
             // The placeholder period starts no earlier than the difference start, so texts on a
