@@ -46,5 +46,16 @@ namespace Nortavex.Business.Tests
             Assert.Contains(LoggedInPortal.Statements, s => s.Contains("FROM tbw2ItemsLocks WHERE ItemLock_Item_ID = 8 "));
             Assert.Contains(LoggedInPortal.Statements, s => s.Contains("FROM tbw2ItemsLocks WHERE ItemLock_Item_ID = 10 "));
         }
+
+        [Fact]
+        public void APauseWithoutEndCoversNowUpToItsRentalsReturnDateInBothPasses()
+        {
+            var portal = Program.Join();
+
+            new RentalObjectStatusUpdater(portal).UpdateStatus();
+
+            // The start pass finds the paused rental and the end pass leaves it out.
+            Assert.Equal(2, LoggedInPortal.Statements.Count(s => s.Contains("GETDATE() BETWEEN RentalPause_DateStart AND COALESCE(RentalPause_DateEnd, RentalDocument_DateIn)")));
+        }
     }
 }

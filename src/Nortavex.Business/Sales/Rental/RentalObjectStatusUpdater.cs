@@ -41,13 +41,13 @@ namespace Nortavex.Business.Sales.Rental
         {
             // Finds objects whose in-rent note has a pause covering now and whose status is not
             // the free-customer status. Objects with another in-rent note are skipped. BETWEEN
-            // includes both ends, and a pause with a null end never matches.
-            var sql = $@"SELECT RentalObject_ID, RentalPause_DateStart, RentalPause_DateEnd, RentalObject_Status_Dimension_ID, SalesDocument_Number
+            // includes both ends, and a pause with a null end runs to its rental's return date.
+            var sql = $@"SELECT RentalObject_ID, RentalPause_DateStart, COALESCE(RentalPause_DateEnd, RentalDocument_DateIn) AS RentalPause_DateEnd, RentalObject_Status_Dimension_ID, SalesDocument_Number
 FROM terpRentalPauses
 JOIN terpRentalDocuments ON RentalDocument_ID = RentalPause_RentalDocument_ID AND RentalDocument_RentalStatus_Dimension_ID = {RentalStatusInRent.Id}
 JOIN terpSalesDocuments ON SalesDocument_ID = RentalDocument_ID
 JOIN terpRentalObjects ON RentalObject_ID = RentalDocument_RentalObject_ID AND RentalObject_Status_Dimension_ID <> {RentalObjectStatusFreeCustomer.Id}
-WHERE GETDATE() BETWEEN RentalPause_DateStart AND RentalPause_DateEnd
+WHERE GETDATE() BETWEEN RentalPause_DateStart AND COALESCE(RentalPause_DateEnd, RentalDocument_DateIn)
 AND NOT EXISTS (
   SELECT 1 FROM terpRentalDocuments tSubRentalDocuments
   WHERE tSubRentalDocuments.RentalDocument_ID <> terpRentalDocuments.RentalDocument_ID
@@ -86,8 +86,8 @@ AND NOT EXISTS (
         private void UpdateStatusOnPauseEnd()
         {
             // Finds in-rent notes with no pause covering now whose object is not in the rented
-            // status, so the status can be set back. A pause with a null end does not count as
-            // covering now.
+            // status, so the status can be set back. A pause with a null end covers now until its
+            // rental's return date.
             var sql = $@"SELECT RentalObject_ID, RentalObject_Status_Dimension_ID, SalesDocument_Number
 FROM terpRentalDocuments
 JOIN terpSalesDocuments ON SalesDocument_ID = RentalDocument_ID
@@ -95,7 +95,7 @@ JOIN terpRentalObjects ON RentalObject_ID = RentalDocument_RentalObject_ID AND R
 WHERE RentalDocument_RentalStatus_Dimension_ID = {RentalStatusInRent.Id}
 AND NOT EXISTS (
  SELECT 1 FROM terpRentalPauses 
- WHERE GETDATE() BETWEEN RentalPause_DateStart AND RentalPause_DateEnd AND RentalDocument_ID = RentalPause_RentalDocument_ID
+ WHERE GETDATE() BETWEEN RentalPause_DateStart AND COALESCE(RentalPause_DateEnd, RentalDocument_DateIn) AND RentalDocument_ID = RentalPause_RentalDocument_ID
 )";
             var rentalObjectsToUpdate = portal.GetTable(sql)
                 .GetTableRows()
