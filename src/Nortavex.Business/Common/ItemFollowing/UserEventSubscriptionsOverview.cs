@@ -75,7 +75,7 @@ namespace Nortavex.Business.Common.ItemFollowing
         {
             base.OnLayoutComplete();
             // A layout without one of these grids leaves the field null. Every method that uses
-            // the grids then skips it and treats it as having no selection.
+            // the grids then skips it and treats its stored choices as unchanged.
             CreateSubscriptionsTreeGrid = Host[CreateSubscriptionsTreeGridName] as TreeGrid;
             AssignmentSubscriptionsTreeGrid = Host[AssignmentSubscriptionsTreeGridName] as TreeGrid;
 
@@ -122,7 +122,7 @@ WHERE UserCreateEventSubscription_User_ID = {Portal.User.ID}";
         {
             if (CreateSubscriptionsTreeGrid == null)
             {
-                return new HashSet<long>();
+                return new HashSet<long>(userCreateSubscriptions);
             }
 
             // Keeps only rows whose enabled cell is true. An empty grid therefore means every
@@ -183,7 +183,7 @@ WHERE UserItemAssignmentSubscription_User_ID = {Portal.User.ID}";
         {
             if (AssignmentSubscriptionsTreeGrid == null)
             {
-                return new HashSet<(long Boid, string PropertyName)>();
+                return new HashSet<(long Boid, string PropertyName)>(userAssignmentSubscriptions);
             }
 
             return AssignmentSubscriptionsTreeGrid.InnerTable.GetTableRows().Select(r
