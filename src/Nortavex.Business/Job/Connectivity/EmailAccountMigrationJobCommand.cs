@@ -340,7 +340,7 @@ AND [ExternalConnector_BOID] IN (
 
                     foreach (var userValue in users)
                     {
-                        var account = mwItem.CreateItem(Constants.Connectivity.Objects.Pop3ConnectorUser.Guid, false);
+                        var account = mwItem.CreateItem(Constants.Connectivity.Objects.SmtpConnectorUser.Guid, false);
                         account.Properties["ExternalConnectorUser_ExternalConnector_ID"].Value = new ResolveID(mwItem.GUID);
                         account.Properties["ExternalConnectorUser_User_ID"].Value = emailAccounts.GetValueAsInt64(userValue, "EmailAccount_Item_ID");
                         account.Properties["ExternalConnectorUser_EmailAccount_ID"].Value = emailAccounts.GetValueAsInt64(userValue, "EmailAccount_ID");
