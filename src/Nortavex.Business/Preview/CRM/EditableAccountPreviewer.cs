@@ -337,8 +337,12 @@ WHERE [Account_ID] = @selectedItemId",
                 businessItem.Properties["Account_Remarks"].Value = model.Remarks;
 
                 // SaveAndClose closes the item on success. If a property write or the save throws,
-                // the item is still open and the finally block closes it.
-                await Task.Run(() => businessItem.SaveAndClose());
+                // the item is still open and the finally block closes it. The model is marked
+                // unchanged only when the save went through, so failed edits are still offered.
+                if (await Task.Run(() => businessItem.SaveAndClose()))
+                {
+                    model.HasChanged = false;
+                }
             }
             finally
             {
@@ -348,9 +352,6 @@ WHERE [Account_ID] = @selectedItemId",
                 {
                     businessItem.Close();
                 }
-
-                // The model is marked unchanged in every case, including when the save threw.
-                model.HasChanged = false;
             }
         }
 
