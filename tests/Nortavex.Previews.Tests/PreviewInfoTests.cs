@@ -21,5 +21,27 @@ namespace Nortavex.Previews.Tests
             Assert.Equal(DateFilterOptions.Interval, ((ViewGridColumnDateFilterInfo)filters[0]).Options);
             Assert.Equal(DateFilterOptions.Today | DateFilterOptions.Yesterday, ((ViewGridColumnDateFilterInfo)filters[1]).Options);
         }
+
+        [Fact]
+        public void GridPreviewWithNumberAndFileTypeFiltersIsSavedAndReadBack()
+        {
+            var preview = new PreviewInfo
+            {
+                Name = "Documents",
+                ViewType = new ViewGridInfo
+                {
+                    Filters = new System.Collections.Generic.List<ViewGridColumnFilterInfo>
+                    {
+                        new ViewGridColumnNumberFilterInfo { FieldName = "Number", FilterFormCaption = "Number" },
+                        new ViewGridColumnFileTypeFilterInfo { FieldName = "Document_Type", FilterFormCaption = "Type" },
+                    },
+                },
+            };
+
+            var filters = ((ViewGridInfo)preview.Serialize().Deserialize<PreviewInfo>().ViewType).Filters;
+
+            Assert.Equal("Number", Assert.IsType<ViewGridColumnNumberFilterInfo>(filters[0]).FilterFormCaption);
+            Assert.Equal("Type", Assert.IsType<ViewGridColumnFileTypeFilterInfo>(filters[1]).FilterFormCaption);
+        }
     }
 }

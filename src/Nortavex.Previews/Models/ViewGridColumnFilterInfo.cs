@@ -3,13 +3,14 @@ using System.Xml.Serialization;
 namespace Nortavex.Previews.Models
 {
     /// <summary>
-    /// Concrete filters must be listed here to serialize inside ViewGridInfo.Filters; the number
-    /// and file-type filters are not included.
+    /// Concrete filters must be listed here to serialize inside ViewGridInfo.Filters.
     /// </summary>
     [XmlInclude(typeof(ViewGridColumnDictionaryFilterInfo))]
     [XmlInclude(typeof(ViewGridColumnBrowseFilterInfo))]
     [XmlInclude(typeof(ViewGridColumnDateFilterInfo))]
     [XmlInclude(typeof(ViewGridColumnAmountFilterInfo))]
+    [XmlInclude(typeof(ViewGridColumnNumberFilterInfo))]
+    [XmlInclude(typeof(ViewGridColumnFileTypeFilterInfo))]
     public abstract class ViewGridColumnFilterInfo
     {
         public string FieldName { get; set; }
