@@ -27,7 +27,7 @@ Public MustInherit Class MailConnectorAccount
         MyBase.OnCreate()
         ' Runtime holders for the connector's encrypted client secret and salt. The Authorize
         ' actions load them so DecryptPasswordProperty can read them.
-        Me.Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
+        Me.Properties.Add("Runtime_ExternalConnector_PasswordEncrypted", BusinessProperty.BusinessPropertyDataTypeEnum.tString, True)
         Me.Properties.Add("Runtime_ExternalConnector_PasswordSalt", BusinessProperty.BusinessPropertyDataTypeEnum.tInteger, True)
 
         ' New accounts start inactive and become active only by authorizing, or by hand in Basic
