@@ -40,10 +40,19 @@ Namespace Accounts
                                 ' same delegate instance; a second lambda would not match and
                                 ' would stay attached.
                                 Dim progressChanged As EventHandler(Of Nortavex.ProgressEventArgs) = Sub(sender_p, e) backgroundProcess.OnProgressChanged(e)
+                                ' An imported customer that matches stored accounts is kept as imported
+                                ' (Cancel), and the accounts it matches are listed in the notification below.
+                                Dim duplicatedAccount As EventHandler(Of Nortavex.Business.CRM.Accounts.AccountExistsEventArgs) =
+                                    Sub(sender_d, e)
+                                        newCustomerIds.AddRange(e.ExistingIds.Select(Function(existingId) existingId.Id))
+                                        e.Cancel = True
+                                    End Sub
                                 Dim eShop = ContainerFactory.GetItem(Of IEShopImport)(Nothing)
                                 eShop.Initialize()
                                 AddHandler eShop.OnProgressChanged, progressChanged
+                                AddHandler eShop.OnDuplicatedAccount, duplicatedAccount
                                 eShop.ImportCustomers()
+                                RemoveHandler eShop.OnDuplicatedAccount, duplicatedAccount
                                 RemoveHandler eShop.OnProgressChanged, progressChanged
 
                                 If newCustomerIds.Count > 0 Then
