@@ -133,7 +133,7 @@ Namespace Reports.ActiveReport.Reports.Financials
             End If
 
             If level < 1 Then
-                isGrouping = Len(level) <= 3
+                isGrouping = Len(code) <= 3
                 level = Len(code)
             End If
 
