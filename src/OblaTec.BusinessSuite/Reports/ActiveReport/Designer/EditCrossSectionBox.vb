@@ -88,6 +88,12 @@ Namespace Reports.ActiveReport.Designer
           Case "LineColor" : m_Control.LineColor = sender.Value
           Case "LineStyle" : m_Control.LineStyle = CInt(sender.Value)
           Case "LineWeight" : m_Control.LineWeight = Convert.ToSingle(CDec(sender.Value))
+          ' Coordinates go back through AssertInch, the reverse of ValidateUnit in SetControl;
+          ' only the edited coordinate of the point changes.
+          Case "StartX" : m_Control.Start = New PointF(AssertInch(CSng(sender.Value)), m_Control.Start.Y)
+          Case "StartY" : m_Control.Start = New PointF(m_Control.Start.X, AssertInch(CSng(sender.Value)))
+          Case "EndX" : m_Control.End = New PointF(AssertInch(CSng(sender.Value)), m_Control.End.Y)
+          Case "EndY" : m_Control.End = New PointF(m_Control.End.X, AssertInch(CSng(sender.Value)))
           ' Radius is held as a single Integer in the editor and cast to CornersRadius when
           ' written.
           Case "Radius" : m_Control.Radius = CType(CInt(sender.Value), GrapeCity.ActiveReports.Controls.CornersRadius)
