@@ -73,14 +73,24 @@ Public Class DataLabelReport
     Inherits DataBinder
 
     Private CompanySiteID As Long = 0
+    Private WizardShown As Boolean = False
 
     Protected Overrides Sub OnInit()
         MyBase.OnInit()
 
+        ' The engine inits its binder again for a preview and on each refresh; the wizard is shown
+        ' only at the first, and not in the designer, and later inits keep the chosen site.
+        If ReportEngine.InDesignMode OrElse WizardShown Then Exit Sub
+        WizardShown = True
+
         Dim wizard As BW2Browser.BusinessObjects.BusinessItem = ReportEngine.BusinessItem.CreateItem("41a5a558-7b93-49d6-8520-640f592940f7", False)
         Try
-            ' Reads the company site from a newly created wizard item, which is closed right
-            ' after, even if the read fails.
+            ' The user picks the company site in the wizard; any result other than OK cancels the
+            ' report. The wizard is closed right after, even if the read fails.
+            If wizard.ShowDialog() <> BW2Browser.BusinessObjects.BusinessItem.BW2DialogResult.OK Then
+                ReportEngine.Cancelled = True
+                Exit Sub
+            End If
             CompanySiteID = CType(wizard.Properties("Runtime_CompanySite_ID").Value, Long)
         Finally
             If wizard IsNot Nothing Then
