@@ -287,6 +287,9 @@ Namespace Reports.ActiveReport.Reports
                 Viewer.ReportEngine = RE
 
                 Viewer.Show()
+                ' The open viewer now holds the engine and releases its document when it closes
+                ' (Viewer.OnDispose), so only a failed preview disposes it below.
+                RE = Nothing
 
             Catch ex As Exception
                 Portal.Trace.Log(ex, Me)
