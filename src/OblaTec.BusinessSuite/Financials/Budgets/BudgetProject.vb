@@ -155,7 +155,7 @@ WHERE ProductVariant_ID = {ProductVariantId}"
       Dim CC = CurrencyCalculatorFactory.Instance
 
       Dim NewCurrencyID As Int64 = CLng(Me.Properties("Budget_Currency_ID").Value)
-      Dim NewCurrencyDecimalPlaces As Integer = CC.GetCompanyCurrency(CompanyID).DecimalPlaces
+      Dim NewCurrencyDecimalPlaces As Integer = CC.GetCurrency(NewCurrencyID).DecimalPlaces
 
       ' Calculate Amount
       Dim NewAmount As Decimal = CDec(Me.Properties("Budget_Quantity").Value) * CDec(Me.Properties("Budget" & Prefix & "_Prize").Value)

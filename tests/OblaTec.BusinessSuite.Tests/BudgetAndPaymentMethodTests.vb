@@ -1,0 +1,42 @@
+Imports Nortavex
+Imports Nortavex.Business
+Imports OblaTec.BusinessSuite.Financials.Budgets
+
+''' <summary>
+''' A project budget line's amounts as the client computes them when the user changes its price.
+''' </summary>
+Public Class BudgetAndPaymentMethodTests
+
+    <Fact>
+    Public Sub ABudgetLineIsRoundedToTheDecimalsOfItsOwnCurrency()
+        LoggedInPortal.Begin()
+        LoggedInPortal.StartParts()
+        ' A calculator read from the rows given here (another test may have made one from its rows).
+        ContainerFactory.Register(Of ICurrencyCalculator)(Function(c) CurrencyCalculator.CreateTestInstance(c.GetItem(Of ICurrencyLoader)()))
+        Try
+            LoggedInPortal.Known(Constants.Finance.Objects.Currency.Guid, 1099)
+            LoggedInPortal.Known(Constants.Organization.Objects.Company.Guid, 1100)
+            LoggedInPortal.Known("currency-chf", 1)
+            LoggedInPortal.Registry("4728a913-5fc4-4de4-809e-891e87dceb92", "currency-chf")
+            ' The company keeps its books in CHF (2 decimals); the budget is in KWD (3 decimals).
+            LoggedInPortal.Rows("FROM terpCurrencies", "Currency_ID, Currency_Code, Currency_ExchangeBasis, Currency_Rounding, Currency_PurchaseMod, Currency_SalesMod, Currency_PurchaseTaxMod, Currency_SalesTaxMod",
+                                1L, "CHF", 1D, 2L, 0.05D, 0.05D, 0.01D, 0.01D,
+                                2L, "KWD", 1D, 3L, 0.005D, 0.005D, 0.001D, 0.001D)
+            LoggedInPortal.Rows("FROM terpCompanies", "Company_ID, Company_Base_Currency_ID", 10L, 1L)
+            Dim values As New List(Of Object) From {"Budget_Currency_ID", 2L, "Budget_CC_Currency_ID", 1L, "Budget_Quantity", 1D, "Budget_Prize", 0D,
+                "Budget_PrizeDimension", 1D, "Budget_DiscountPercent", 20D, "Budget_Input_CurrencyRate", 1D, "Budget_CurrencyRate", 1D}
+            For Each amount In {"Amount", "DiscountAmount", "DiscountAmountTotal", "AmountCC", "DiscountAmountTotalCC", "AmountBC", "DiscountAmountTotalBC"}
+                values.AddRange({"Budget_" & amount, 0D})
+            Next
+            Dim line = LoggedInPortal.OpenedItem(GetType(BudgetProject), 1201, 60, values.ToArray())
+            line.Parent = LoggedInPortal.OpenedItem(1202, 70, "Project_Company_ID", 10L)
+
+            line.Properties("Budget_Prize").Value = 7.125D
+            ' 1 x 7.125 KWD, 20% discount 1.425, total 5.700: kept to the budget currency's 3 decimals.
+            Assert.Equal({7.125D, 1.425D, 5.7D}, {"Amount", "DiscountAmount", "DiscountAmountTotal"}.Select(Function(n) CDec(line.Properties("Budget_" & n).Value)).ToArray())
+        Finally
+            ' One calculator again, made from the rows of the next test that asks for it.
+            ContainerFactory.RegisterInstance(Of ICurrencyCalculator)(Function(c) CurrencyCalculator.CreateTestInstance(c.GetItem(Of ICurrencyLoader)()))
+        End Try
+    End Sub
+End Class
