@@ -1,11 +1,22 @@
 Imports Nortavex
 Imports Nortavex.Business
 Imports OblaTec.BusinessSuite.Financials.Budgets
+Imports OblaTec.BusinessSuite.Financials.Creditors
+Imports OblaTec.BW2Browser.BusinessObjects
 
 ''' <summary>
-''' A project budget line's amounts as the client computes them when the user changes its price.
+''' A project budget line's amounts as the client computes them when the user changes its price, and
+''' a supplier's foreign payment detail as its save checks it against the stored account numbers.
 ''' </summary>
 Public Class BudgetAndPaymentMethodTests
+
+    ''' <summary>Exposes the save check of a foreign payment detail.</summary>
+    Private Class ForeignDetail
+        Inherits PaymentMethodForeign
+        Sub BeforeSave()
+            OnBeforeSave(False)
+        End Sub
+    End Class
 
     <Fact>
     Public Sub ABudgetLineIsRoundedToTheDecimalsOfItsOwnCurrency()
@@ -37,6 +48,29 @@ Public Class BudgetAndPaymentMethodTests
         Finally
             ' One calculator again, made from the rows of the next test that asks for it.
             ContainerFactory.RegisterInstance(Of ICurrencyCalculator)(Function(c) CurrencyCalculator.CreateTestInstance(c.GetItem(Of ICurrencyLoader)()))
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AnAccountNumberTypedWithSpacesIsFoundAmongTheStoredOnes()
+        LoggedInPortal.Begin()
+        ' The supplier's active detail stores the number without spaces, in capitals.
+        LoggedInPortal.Rows("AccountPaymentDetail_AccountNumber LIKE 'CH930076'", "Found", 1L)
+        Dim detail = CType(LoggedInPortal.OpenedItem(GetType(ForeignDetail), 1203, 0, "AccountPaymentDetail_Active", True, "AccountPaymentDetail_Account_ID", 500L,
+            "AccountPaymentDetail_AccountNumber", "ch93 0076", "AccountPaymentDetail_BankIdentifierCode", ""), ForeignDetail)
+        ' The licence the login receives, for an API user (whose saves the licence does not limit).
+        Using ms As New IO.MemoryStream()
+            Call New OblaTec.BW2Global.LicenseInfo().Serialize(New IO.BinaryWriter(ms), OblaTec.BW2Global.LicenseInfo.SerializationTag.ObjectMapping)
+            ms.Position = 0
+            OblaTec.BW2Browser.ClientLicenseChecker.Initialize(New IO.BinaryReader(ms))
+        End Using
+        Dim trusted = GetType(OblaTec.BW2Browser.Infos.User).GetField("m_TrustedUser", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        trusted.SetValue(LoggedInPortal.Portal().User, True)
+        Try
+            Assert.Equal("AccountPaymentDetailsAlreadyExist", Assert.Throws(Of BW2CancelledException)(Sub() detail.BeforeSave()).Message)
+        Finally
+            trusted.SetValue(LoggedInPortal.Portal().User, False)
+            OblaTec.BW2Browser.ClientLicenseChecker.DisposeInstance()
         End Try
     End Sub
 End Class

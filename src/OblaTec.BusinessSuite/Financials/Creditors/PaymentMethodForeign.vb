@@ -160,17 +160,17 @@ Namespace Financials.Creditors
         End Sub
 
         Protected Overrides Sub OnBeforeSave(ByRef Cancel As Boolean)
-            MyBase.OnBeforeSave(Cancel)
-
             Dim bic As BusinessProperty = Properties("AccountPaymentDetail_BankIdentifierCode")
-            ' BIC and account number are normalised on every save, before the base checks see them
-            ' again.
+            ' BIC and account number are normalised on every save, before the base checks see them,
+            ' so the duplicate check compares the account number as it is stored.
             bic.Value = FormatBIC(CStr(bic.Value))
 
             Dim account As BusinessProperty = Properties("AccountPaymentDetail_AccountNumber")
             ' Invariant culture keeps the upper-casing independent of the user's locale, e.g.
             ' "ch93 0076" becomes "CH930076".
             account.Value = CStr(account.Value).Replace(" ", "").ToUpper(CultureInfo.InvariantCulture)
+
+            MyBase.OnBeforeSave(Cancel)
         End Sub
 
     End Class
