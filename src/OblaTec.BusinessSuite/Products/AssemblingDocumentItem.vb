@@ -32,7 +32,7 @@ Namespace Products
 
         Protected Overrides Sub OnPropertyChanged(sender As OblaTec.BW2Browser.BusinessObjects.BusinessProperty, OldValue As Object)
             MyBase.OnPropertyChanged(sender, OldValue)
-            If sender.Name = "AssemblingDocument_Quantity" Then
+            If sender.Name = "AssemblingDocumentItem_Quantity" Then
                 RefreshTotalQuantity()
             End If
         End Sub
