@@ -417,9 +417,10 @@ Namespace Products
             Dim lSourceID As Long = CLng(Me.Properties("Runtime_Item_ID").Value)
 
             ' Each checkbox property picks which related items CopyItem copies. The filters select
-            ' those related items by the source family ID.
+            ' those related items by the source family ID. The variant relations have no business
+            ' object GUID here, so CopyItem logs and skips that entry.
             Dim sCopiableProps As String() = New String() {"Runtime_CopyAttributes", "Runtime_CopyVariantsRelations", "Runtime_CopyDocuments"}
-            Dim sCopiableItemGUIDs As String() = New String() {"62240a1c-6555-49fd-af04-c6ac0e83f25e", "f5ce0de0-7980-4e72-9316-c838aae2f5a0"}
+            Dim sCopiableItemGUIDs As String() = New String() {"62240a1c-6555-49fd-af04-c6ac0e83f25e", "", "f5ce0de0-7980-4e72-9316-c838aae2f5a0"}
             Dim sCopiableItemFilters As String() = New String() {"AttributeValueRange_Item_ID=" & lSourceID,
                                                                  "ItemRelation_Second_Item_ID = " & lSourceID,
                                                                  "DocumentLink_Item_ID=" & lSourceID}
