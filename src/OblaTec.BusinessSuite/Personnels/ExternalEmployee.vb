@@ -55,7 +55,7 @@ Public Class ExternalEmployee
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Company_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_CompanySite_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_BusinessUnit_Dimension_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
-				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_CostUnit__ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_CostUnit_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo,
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Manager_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False),
 				New OblaTec.BW2Browser.Tools.PropertyChangeActionInfo("Personnel_Assistant_Personnel_ID", OblaTec.BW2Browser.Tools.PropertyChangeActionInfo.ExpansionMode.None, False),
