@@ -253,8 +253,14 @@ namespace GrapeCity.ActiveReports.SectionReportModel
         public float LineWeight { get; set; } = 1;
     }
 
-    public class CrossSectionBox : CrossSectionLine
+    /// <summary>A box beside the line, not a kind of it: the designer opens each in its own editor.</summary>
+    public class CrossSectionBox : ARControl
     {
+        public PointF Start { get; set; }
+        public PointF End { get; set; }
+        public Color LineColor { get; set; } = Color.Black;
+        public LineStyle LineStyle { get; set; }
+        public float LineWeight { get; set; } = 1;
         public GrapeCity.ActiveReports.Controls.CornersRadius Radius { get; set; }
     }
 

@@ -58,18 +58,17 @@ Public Class BudgetAndPaymentMethodTests
         LoggedInPortal.Rows("AccountPaymentDetail_AccountNumber LIKE 'CH930076'", "Found", 1L)
         Dim detail = CType(LoggedInPortal.OpenedItem(GetType(ForeignDetail), 1203, 0, "AccountPaymentDetail_Active", True, "AccountPaymentDetail_Account_ID", 500L,
             "AccountPaymentDetail_AccountNumber", "ch93 0076", "AccountPaymentDetail_BankIdentifierCode", ""), ForeignDetail)
-        ' The licence the login receives, for an API user (whose saves the licence does not limit).
-        Using ms As New IO.MemoryStream()
-            Call New OblaTec.BW2Global.LicenseInfo().Serialize(New IO.BinaryWriter(ms), OblaTec.BW2Global.LicenseInfo.SerializationTag.ObjectMapping)
-            ms.Position = 0
-            OblaTec.BW2Browser.ClientLicenseChecker.Initialize(New IO.BinaryReader(ms))
-        End Using
-        Dim trusted = GetType(OblaTec.BW2Browser.Infos.User).GetField("m_TrustedUser", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        trusted.SetValue(LoggedInPortal.Portal().User, True)
+        ' The licence message of a licensed portal, as the login receives it: state Valid, no module leases.
+        Dim info As New IO.MemoryStream()
+        Call New OblaTec.BW2Global.LicenseInfo().Serialize(New IO.BinaryWriter(info), OblaTec.BW2Global.LicenseInfo.SerializationTag.Info)
+        Dim message As New IO.MemoryStream()
+        Call New OblaTec.BW2Global.LicenseInfo().Serialize(New IO.BinaryWriter(message), OblaTec.BW2Global.LicenseInfo.SerializationTag.Info Or OblaTec.BW2Global.LicenseInfo.SerializationTag.ObjectMapping)
+        Dim bytes = message.ToArray()
+        BitConverter.GetBytes(CInt(OblaTec.BW2Global.LicenseState.Valid)).CopyTo(bytes, CInt(info.Length) - 8)
+        OblaTec.BW2Browser.ClientLicenseChecker.Initialize(New IO.BinaryReader(New IO.MemoryStream(bytes)))
         Try
             Assert.Equal("AccountPaymentDetailsAlreadyExist", Assert.Throws(Of BW2CancelledException)(Sub() detail.BeforeSave()).Message)
         Finally
-            trusted.SetValue(LoggedInPortal.Portal().User, False)
             OblaTec.BW2Browser.ClientLicenseChecker.DisposeInstance()
         End Try
     End Sub

@@ -426,7 +426,7 @@ Namespace Personnels
                     New PropertyChangeActionInfo("Personnel_Company_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
                     New PropertyChangeActionInfo("Personnel_CompanySite_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
                     New PropertyChangeActionInfo("Personnel_BusinessUnit_Dimension_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
-                    New PropertyChangeActionInfo("Personnel_CostUnit__ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
+                    New PropertyChangeActionInfo("Personnel_CostUnit_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
                     New PropertyChangeActionInfo,
                     New PropertyChangeActionInfo("Personnel_Manager_Personnel_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),
                     New PropertyChangeActionInfo("Personnel_Assistant_Personnel_ID", PropertyChangeActionInfo.ExpansionMode.LoadFromCache, False),

@@ -77,10 +77,9 @@ Namespace Financials.Creditors
         End Sub
 
         Protected Overrides Sub OnBeforeSave(ByRef Cancel As Boolean)
-            MyBase.OnBeforeSave(Cancel)
-
-            ' The BIC is normalized before saving. The account number has spaces removed and is
-            ' upper-cased with invariant culture, e.g. "ab12 34" becomes "AB1234".
+            ' The BIC is normalized before saving, before the base checks, so the duplicate check
+            ' compares the account number as it is stored. The account number has spaces removed
+            ' and is upper-cased with invariant culture, e.g. "ab12 34" becomes "AB1234".
             Dim bicProperty = Me.Properties("AccountPaymentDetail_BankIdentifierCode")
             bicProperty.Value = Nortavex.Business.FinancialMessages.CheckDigitFunctions.FormatBIC(CStr(bicProperty.Value))
 
@@ -88,6 +87,8 @@ Namespace Financials.Creditors
             If Not accountNumber.IsEmpty Then
                 accountNumber.Value = CStr(accountNumber.Value).Replace(" ", "").ToUpper(Globalization.CultureInfo.InvariantCulture)
             End If
+
+            MyBase.OnBeforeSave(Cancel)
         End Sub
 
     End Class
