@@ -528,7 +528,7 @@ Namespace Controls
                     For ColumnIdx = 0 To Serie.ColumnsData.Count - 1
                         ' Make sure the datatypes are numeric
                         Select Case Serie.ColumnsData(ColumnIdx).m_Datatype
-                            Case BW2Global.DataTypeEnum.tDecimal, BW2Global.DataTypeEnum.tString,
+                            Case BW2Global.DataTypeEnum.tString,
                                 BW2Global.DataTypeEnum.tString, BW2Global.DataTypeEnum.tDate
                                 Dim Caption As String
                                 Caption = GetCaptionByKey("BW2ChartError_ValueIsNotNumeric")
