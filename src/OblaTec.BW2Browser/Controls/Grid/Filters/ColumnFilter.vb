@@ -319,8 +319,8 @@ Namespace Controls.Grid.Filters
 
         ''' <summary>
         ''' Updates the deselected-value counter only on a real change. When nothing changes, the
-        ''' function falls through and returns a default ColumnValue whose Changed is False, and
-        ''' callers write back only when Changed is set.
+        ''' function returns the value as given, whose Changed is False, and callers write back
+        ''' only when Changed is set.
         ''' </summary>
         Private Function SelectValue(ByVal Info As ColumnValue, ByVal Selected As Boolean) As ColumnValue
             If Selected Then
@@ -338,6 +338,7 @@ Namespace Controls.Grid.Filters
                     Return Info
                 End If
             End If
+            Return Info
         End Function
 
         Private Sub SelectValues(ByVal Selected As Boolean, ByVal InvertSelection As Boolean, Optional ByVal OnlyEmptyValues As Boolean = False)
