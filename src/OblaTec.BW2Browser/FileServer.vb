@@ -145,7 +145,7 @@ Public Class FileServer
             End If
         End If
 
-        Dim TheFileStream As System.IO.FileStream = System.IO.File.OpenWrite(localPath)
+        Dim TheFileStream As System.IO.FileStream = System.IO.File.Create(localPath)
         Try
             If Not (readBuffer Is Nothing) Then
                 TheFileStream.Write(readBuffer, 0, readBuffer.Length)
@@ -518,7 +518,7 @@ Public Class FileServer
         Dim readBuffer As Byte()
         readBuffer = Me.GetDBVersionDataPart(versionGUID, 0, FirstPartLength, SourceLength)
         If readBuffer Is Nothing Then Throw New System.IO.FileNotFoundException("File version not found in DB", localPath)
-        Dim TheFileStream As System.IO.FileStream = System.IO.File.OpenWrite(localPath)
+        Dim TheFileStream As System.IO.FileStream = System.IO.File.Create(localPath)
         Try
             If Not (readBuffer Is Nothing) Then
                 TheFileStream.Write(readBuffer, 0, readBuffer.Length)
