@@ -14,4 +14,28 @@ Public Class FileServerAndContainerTests
         Assert.Equal(New Byte() {1, 2, 3}, File.ReadAllBytes(localPath))
     End Sub
 
+    ''' <summary>
+    ''' A single-container pattern dropped in the layout designer onto a container with three pages
+    ''' replaces the pages with the pattern's one page.
+    ''' </summary>
+    <Fact>
+    Public Sub LoadPattern_ReplacesThreePagesInEditMode()
+        Dim item = FormWithControl.Show(Nothing)
+        Try
+            item.Host.Style = 9
+            Dim c = item.Host.AddContainer(Nothing)
+            Dim ms As New MemoryStream()
+            c.GetLayoutStream(New BinaryWriter(ms))
+            Const patternGuid As String = "b7e5a0c2-0017-4e11-9d1f-000000017999"
+            FormWithControl.Configure(item.Portal.PatternInfos, 17999, patternGuid, FormWithControl.Row("Type", 1, "Name", "P"), FormWithControl.Row("Layout", ms.ToArray()))
+            c.Editmode = True
+            c.AddPage()
+            c.AddPage()
+            c.LoadPattern(patternGuid)
+            Assert.Equal(1, c.Pages.Count)
+        Finally
+            item.Close()
+        End Try
+    End Sub
+
 End Class

@@ -1042,7 +1042,7 @@ Namespace Forms
                     ' In edit mode a single-container pattern replaces extra pages and child
                     ' containers before it is read.
                     If Editmode Then
-                        For i = 1 To m_PageCount - 1
+                        For i = m_PageCount - 1 To 1 Step -1
                             RemovePage(i)
                         Next
                         If m_FirstChild IsNot Nothing Then
