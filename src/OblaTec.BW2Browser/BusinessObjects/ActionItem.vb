@@ -203,10 +203,10 @@ Namespace BusinessObjects
                             tmpTb.SetValue(tmpTb.RowCount - 1, "Null", m_tbPropertyValues.GetValue(i, "Null"))
                         End If
                     Next i
-                    ' The column is written only when at least one row is kept. When every row is
-                    ' empty, the bytes already stored in TablePropertyValues are left as they
-                    ' were.
-                    If tmpTb.RowCount > 0 Then
+                    ' The column is added only when at least one row is kept. When every row is
+                    ' empty, stored bytes are overwritten with the empty table, so cleared values
+                    ' stay cleared.
+                    If tmpTb.RowCount > 0 OrElse m_tb.Columns("TablePropertyValues") Then
                         If Not m_tb.Columns("TablePropertyValues") Then
                             m_tb.Columns.Add("TablePropertyValues", BW2Global.DataTypeEnum.tByteArray)
                         End If
