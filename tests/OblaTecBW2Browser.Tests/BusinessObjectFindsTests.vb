@@ -52,4 +52,20 @@ Public Class BusinessObjectFindsTests
         Assert.Equal(0, stored.RowCount)
     End Sub
 
+    ''' <summary>
+    ''' A stream property removed by its plain name is gone by its alias too.
+    ''' </summary>
+    <Fact>
+    Public Sub AStreamPropertyRemovedByItsNameIsGoneByItsAlias()
+        BusinessItemConstructor.m_constructors(Threading.Thread.CurrentThread) = New BusinessItemConstructor(CType(Nothing, Portal))
+        Try
+            Dim props As New BusinessProperties(Nothing, New BusinessItem())
+            props.Add("Total", BusinessProperties.StreamTableField.Stream_Stream2, BusinessProperty.BusinessPropertyDataTypeEnum.tString)
+            props.Remove("Total")
+            Assert.False(props.Exists("Stream2_Total"))
+        Finally
+            BusinessItemConstructor.m_constructors.Remove(Threading.Thread.CurrentThread)
+        End Try
+    End Sub
+
 End Class

@@ -230,6 +230,10 @@ Namespace BusinessObjects
 				RemoveHandler p.Changed, AddressOf Me.OnPropertyChanged
 				RemoveHandler p.Validate, AddressOf Me.OnPropertyValidate
 				Me.m_PropertiesByName.Remove(Name.ToLower(Globalization.CultureInfo.InvariantCulture))
+				' A stream property's alias (the key the stream Add made) goes with it.
+				Dim t() As String = Split(p.m_Info.m_Field, "_")
+				Dim u As String = (t(t.GetUpperBound(0)) & "_" & p.Name).ToLower(Globalization.CultureInfo.InvariantCulture)
+				If Me.m_PropertiesByAlias.Item(u) Is p Then Me.m_PropertiesByAlias.Remove(u)
 			ElseIf Me.m_PropertiesByAlias.ContainsKey(Name.ToLower(Globalization.CultureInfo.InvariantCulture)) Then
 				Dim p As BusinessProperty = CType(Me.m_PropertiesByAlias.Item(Name.ToLower(Globalization.CultureInfo.InvariantCulture)), BusinessProperty)
 				Me.m_PropertiesByAlias.Remove(Name.ToLower(Globalization.CultureInfo.InvariantCulture))
