@@ -68,4 +68,47 @@ Public Class BusinessObjectFindsTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The new-object wizard's remove button takes all entries selected in the added list away.
+    ''' </summary>
+    <Fact>
+    Public Sub TheWizardRemovesEverySelectedAddedEntry()
+        FormWithControl.Show(Nothing).Close()
+        Dim p = LoggedInPortal.Portal()
+        Dim boGuid As String = "4b72177c-a6d5-4eab-8f68-304a4a28b082"
+        FormWithControl.Configure(p.ConfigurationInfo.BusinessObjectInfos, 16901, boGuid,
+                  FormWithControl.Row("BusinessSolutionGUID", "b7e5a0c2-0017-4e11-9d1f-5a2f0e7c1d00", "BrowserClass", "oblatec.bw2browser.businessobjects.createbusinessobjectwizard", "CacheDefaultFormatShort", "",
+                      "CacheDefaultFormatMedium", "", "CacheDefaultFormatLong", "", "CachedProperties", "", "CacheFilter", "", "Code", "Wizard", "ItemTables", ""),
+                  FormWithControl.Row("Layout", Layout(Entry("List", "ListAvailable"), Entry("List", "ListAdded"), Entry("Button", "ButtonRemove"))))
+        Dim wizard = CType(p.CreateItem(boGuid), CreateBusinessObjectWizard)
+        wizard.Show()
+        Try
+            Dim added = wizard.GetSelected()
+            For Each t In {"tbA", "tbB", "tbC"}
+                added.Add(t, t)
+            Next
+            added(0).Selected = True : added(1).Selected = True
+            wizard.CallOnControlEvent(wizard.Host("ButtonRemove"), New Forms.ControlEventArg("Click"))
+            Assert.Equal({"tbC"}, Enumerable.Range(0, added.Count).Select(Function(i) CStr(added(i).Key)))
+        Finally
+            wizard.Close()
+        End Try
+    End Sub
+
+    ''' <summary>FormWithControl's layout with the given control entries on its page.</summary>
+    Private Function Layout(ParamArray entries As String()) As Byte()
+        Dim s = Latin1.GetString(FormWithControl.Layout("List"))
+        Dim at = s.IndexOf(ChrW(4) & "List")
+        Return Latin1.GetBytes(s.Substring(0, at - 4) & Latin1.GetString(BitConverter.GetBytes(entries.Length)) & String.Concat(entries) & s.Substring(s.Length - 5))
+    End Function
+
+    ''' <summary>FormWithControl's entry of one control of the type, under the name.</summary>
+    Private Function Entry(type As String, name As String) As String
+        Dim s = Latin1.GetString(FormWithControl.Layout(type))
+        Dim at = s.IndexOf(ChrW(type.Length) & type)
+        Return s.Substring(at, s.Length - 5 - at).Replace(ChrW(8) & "Control1", ChrW(name.Length) & name)
+    End Function
+
+    Private ReadOnly Latin1 As Text.Encoding = Text.Encoding.GetEncoding(28591)
+
 End Class

@@ -586,7 +586,7 @@ Public Class CreateBusinessObjectWizard
                 End If
             Case "ButtonRemove"
                 If e.Name = "Click" Then
-                    For i As Integer = 0 To m_ListAdded.Count - 1
+                    For i As Integer = m_ListAdded.Count - 1 To 0 Step -1
                         If m_ListAdded(i).Selected Then
                             m_ListAdded.Remove(i)
                         End If
