@@ -198,9 +198,9 @@ ORDER BY PrinterSetting_ComputerName DESC")
                 Dim LocalPrinterSettingExists As Integer = CInt(CType(BOI, OblaTec.BW2Browser.Infos.StreamBasedInfo).Portal.GetSQLValue("SELECT COUNT(*) FROM twofPrinterSettings WHERE PrinterSetting_PrinterMapping_ID = " & CStr(ItemID) & " AND PrinterSetting_PageSettingsStream IS NOT NULL"))
 
                 If LocalPrinterSettingExists > 0 Then
-                    ' The message box defaults to No. Any other answer throws
+                    ' The message box defaults to No. Any answer but Yes throws
                     ' BW2CancelledException, which stops the deletion.
-                    If DeleteInfo.Portal.Application.StartItem.MsgBox("AskDeleteLocalPrinterSettings", "Delete", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo) <> MessageBoxButton.No Then
+                    If DeleteInfo.Portal.Application.StartItem.MsgBox("AskDeleteLocalPrinterSettings", "Delete", MessageBoxStyle.Question, MessageBoxButtonStyle.YesNo) <> MessageBoxButton.Yes Then
                         Throw New OblaTec.BW2Browser.BusinessObjects.BW2CancelledException("User cancelled", Nothing)
                     End If
                 End If
