@@ -2,6 +2,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports OblaTec.BW2Browser
 Imports OblaTec.BW2Browser.Forms
+Imports OblaTec.BusinessSuite.Reports
 
 ''' <summary>
 ''' Deleting a printer mapping, Word reports over several items, the identifiers an import links
@@ -49,6 +50,37 @@ Public Class ReportAndWarehouseFindsTests
         Finally
             portal.Application.StartItem = Nothing
             portal.Application.Interactive = False
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AWordReportOverSeveralItemsPassesOverOneThatCannotBeOpened()
+        Dim portal = LoggedInPortal.Begin()
+        Const ReportGuid As String = "5c0d3a61-2b7e-4f0a-9e51-7d2f0b4c9e52"
+        ' The Word report's file as the last download left it (both path spellings, as in ReportTests).
+        Dim file As String = ReportEngine.GetDownloadFolder(portal) & ReportGuid & ".doc"
+        For Each name As String In {file, file.Replace("\"c, "/"c)}
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(name))
+            IO.File.WriteAllText(name, "Dear [{Account_Name}]")
+        Next
+        LoggedInPortal.Cached("a4f7a4cd-9658-46e5-9d9d-18c51a1450ad", 3002, 901, ReportGuid,
+            "Report_Name", "W", "Report_LayoutHash", DefinitionBase.GetLayoutHash(DefinitionBase.GetLayout(file, True)), "Report_DataBinderClassname", "",
+            "Report_SQLMaster", "", "Report_SQLDetail", "", "Report_PrinterCountOfCopies", "1",
+            "Report_BusinessObject_ID", "", "Report_BusinessSolution_GUID", "", "Report_Classname", "", "Report_SecurityGroup_Guid", "",
+            "Report_Type_Dimension_ID", "", "Report_Template_Report_PDF_ID", "", "Report_Template_Report_ID", "", "Report_AutomationConfigurationXML", "",
+            "Report_PrinterCode", "", "Report_PrinterCopyCode", "", "Report_CaptionKey01", "", "Report_CaptionKey02", "", "Report_CaptionKey03", "")
+        Dim item = LoggedInPortal.OpenedItem(1, 0)
+        ' The portal's start item, opened at the login.
+        portal.Application.StartItem = LoggedInPortal.OpenedItem(1, 1)
+        Try
+            Using engine As New ReportEngine(item, ReportGuid, New Long() {})
+                Dim report As New OblaTec.BusinessSuite.Reports.Word.Reports.ReportBase(engine)
+                ' Items 998 and 999 were deleted meanwhile: each is traced and skipped.
+                report.ReplaceBW2PlaceHolders(item, {998L, 999L})
+                report.Close(False)
+            End Using
+        Finally
+            portal.Application.StartItem = Nothing
         End Try
     End Sub
 End Class

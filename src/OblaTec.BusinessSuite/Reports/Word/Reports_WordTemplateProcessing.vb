@@ -43,13 +43,14 @@ Namespace Reports.Word
 			Public Overridable Overloads Sub ReplaceBW2PlaceHolders(ByVal BItem As BW2Browser.BusinessObjects.BusinessItem, ByVal IDs As Long())
 				If Not IDs Is Nothing AndAlso IDs.GetUpperBound(0) >= 0 Then
 					For i As Integer = 0 To IDs.GetUpperBound(0)
-						Dim BI As BW2Browser.BusinessObjects.BusinessItem = BItem.OpenItem(IDs(i), BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly)
+						Dim BI As BW2Browser.BusinessObjects.BusinessItem = Nothing
 						Try
+							BI = BItem.OpenItem(IDs(i), BW2Browser.BusinessObjects.BusinessItem.OpenStyle.OpenReadOnly)
 							MyBase.ReplaceBW2PlaceHolders(BI, "")
 						Catch ex As Exception
 							BItem.Portal.Trace.UserTrace(ex, BItem)
 						Finally
-							BI.Close()
+							If BI IsNot Nothing Then BI.Close()
 						End Try
 					Next
 				Else

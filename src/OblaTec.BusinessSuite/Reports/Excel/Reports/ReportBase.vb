@@ -41,8 +41,9 @@ Namespace Reports.Excel.Reports
                     Next
                 Else
                     For i As Integer = 0 To IDs.GetUpperBound(0)
-                        Dim objItem As BusinessItem = BItem.OpenItem(IDs(i))
+                        Dim objItem As BusinessItem = Nothing
                         Try
+                            objItem = BItem.OpenItem(IDs(i))
                             For s = 1 To Me.SheetCount
                                 Me.GetSheet(s).ReplaceBW2PlaceHolders(objItem, Prefix, AdditionalFields)
                             Next
@@ -51,7 +52,7 @@ Namespace Reports.Excel.Reports
                             ' fill. The item is closed either way.
                             BItem.Portal.Trace.UserTrace(BWE, BItem)
                         Finally
-                            objItem.Close()
+                            If objItem IsNot Nothing Then objItem.Close()
                         End Try
                     Next
                 End If
