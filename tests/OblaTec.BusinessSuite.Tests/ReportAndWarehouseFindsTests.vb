@@ -3,6 +3,7 @@ Imports System.Windows.Forms
 Imports OblaTec.BW2Browser
 Imports OblaTec.BW2Browser.Forms
 Imports OblaTec.BusinessSuite.Reports
+Imports OblaTec.BusinessSuite.Warehouse
 
 ''' <summary>
 ''' Deleting a printer mapping, Word reports over several items, the identifiers an import links
@@ -82,5 +83,40 @@ Public Class ReportAndWarehouseFindsTests
         Finally
             portal.Application.StartItem = Nothing
         End Try
+    End Sub
+    ''' <summary>A document line of the given quantity, nothing delivered yet.</summary>
+    Private Class Line
+        Inherits PackingDocument.PackingDocumentItem
+        Private ReadOnly m_Quantity As Decimal
+        Public Sub New(quantity As Decimal)
+            MyBase.New(New PackingDocument())
+            m_Quantity = quantity
+        End Sub
+        Public Overrides ReadOnly Property Id As Long
+            Get
+                Return 0
+            End Get
+        End Property
+        Public Overrides ReadOnly Property ProductVariantId As Long
+            Get
+                Return 7
+            End Get
+        End Property
+        Public Overrides ReadOnly Property Quantity As Decimal
+            Get
+                Return m_Quantity
+            End Get
+        End Property
+        Public Overrides Property DeliveredQuantity As Decimal
+    End Class
+
+    <Fact>
+    Public Sub TwoLinesPackedFromOneSelectedPlaceItemKeepTheirOwnQuantities()
+        Dim selected As New PackingProposalItemCollection(7)
+        selected.Add(New PackingProposalItem(New Nortavex.ObjectModel.ItemUniqueId(40L), 5D))
+        Dim proposal As New GridSelectionPackingProposal(selected)
+        Dim result = proposal.SelectWarehouseItems(New PackingDocument.PackingDocumentItem() {New Line(3D), New Line(2D)})
+        ' 3 of the 5 for the first line, the 2 left for the second.
+        Assert.Equal({3D, 2D}, result.Select(Function(x) x.Item2.Quantity))
     End Sub
 End Class

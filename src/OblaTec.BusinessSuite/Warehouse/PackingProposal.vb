@@ -164,7 +164,9 @@ Namespace Warehouse
         End Sub
 
         Protected Overrides Function Load(documentItem As PackingDocument.PackingDocumentItem) As PackingProposalItemCollection
-            Return m_PackingProposalItems
+            Dim warehouseItems As New PackingProposalItemCollection(m_PackingProposalItems.ProductVariantId)
+            warehouseItems.AddRange(m_PackingProposalItems.Select(Function(x) New PackingProposalItem(x.WarehouseItemId, x.AvailableQuantity, x.CompanySiteId, x.WarehouseId, x.DateIn, x.SerialNumber, x.BatchNumber)))
+            Return warehouseItems
         End Function
 
         Protected Overrides Function Filter(items As PackingProposalItemCollection, documentItem As PackingDocument.PackingDocumentItem) As PackingProposalItemCollection
