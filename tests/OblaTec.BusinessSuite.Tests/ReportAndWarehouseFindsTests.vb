@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports System.Windows.Forms
 Imports OblaTec.BW2Browser
 Imports OblaTec.BW2Browser.Forms
 Imports OblaTec.BusinessSuite.Reports
@@ -118,5 +117,30 @@ Public Class ReportAndWarehouseFindsTests
         Dim result = proposal.SelectWarehouseItems(New PackingDocument.PackingDocumentItem() {New Line(3D), New Line(2D)})
         ' 3 of the 5 for the first line, the 2 left for the second.
         Assert.Equal({3D, 2D}, result.Select(Function(x) x.Item2.Quantity))
+    End Sub
+    ''' <summary>An import's identifier helper; the link it would create is only noted.</summary>
+    Private Class Linked
+        Inherits OblaTec.BusinessSuite.SharedClasses.IdentifierHelper
+        Public Identifier As Object
+        Public Sub New(portal As Portal)
+            MyBase.New(portal)
+        End Sub
+        Protected Overrides Sub OnCreateIdentifierLink(ItemID As Object, IdentifierID As Object, ByRef Cancel As Boolean)
+            Identifier = IdentifierID
+            Cancel = True
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub AnEntryUnderATopLevelParentFindsItsExistingIdentifier()
+        Dim portal = LoggedInPortal.Begin()
+        LoggedInPortal.Known("bb649cc9-0a13-4a78-9b3d-f13a2aff8e5b", 950)
+        ' The identifiers: "Branche" at the top, "IT" below it; the database answers each query with its rows.
+        LoggedInPortal.Rows("FROM terpDimensions", "Dimension_ID, Dimension_Code, Caption_Caption02, Dimension_Parent_Dimension_ID", 7L, "Branche", "Branche", 0L, 8L, "IT", "IT", 7L)
+        LoggedInPortal.Rows("AND (Dimension_Parent_Dimension_ID IS NULL)", "Dimension_ID, Dimension_Code, Caption_Caption02", 7L, "Branche", "Branche")
+        LoggedInPortal.Rows("AND (NOT Dimension_Parent_Dimension_ID IS NULL)", "Dimension_ID, Dimension_Code, Caption_Caption02", 8L, "IT", "IT")
+        Dim helper As New Linked(portal)
+        helper.CreateIdentifiers(portal.CreateDBScript(), 100L, "Branche|IT")
+        Assert.Equal(8L, helper.Identifier)
     End Sub
 End Class

@@ -329,7 +329,7 @@ Public Class IdentifierHelper
 		StrA &= " FROM terpDimensions "
 		StrA &= " INNER JOIN terpCaptions ON Caption_ID = Dimension_ID "
 		StrA &= " WHERE Dimension_BOID = " + CStr(m_Portal.GetItemIDbyGUID(m_IdentifierGUID))
-		If GetParents = True Then StrA &= " AND (NOT Dimension_Parent_Dimension_ID IS NULL)"
+		If GetParents = True Then StrA &= " AND (Dimension_Parent_Dimension_ID IS NULL)"
 		Return StrA
 	End Function
 
