@@ -46,7 +46,7 @@ Public Class ReportAndWarehouseFindsTests
         Try
             Dim info = CType(Activator.CreateInstance(GetType(DeleteInfo), BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, {portal, portal.CreateDBScript()}, Nothing), DeleteInfo)
             ' No BW2CancelledException: the deletion goes on.
-            OblaTec.BusinessSuite.Reports.PrinterMapping.OnDeleteItem(5, portal.ConfigurationInfo.BusinessObjectInfos(905L), info)
+            Assert.Null(Record.Exception(Sub() OblaTec.BusinessSuite.Reports.PrinterMapping.OnDeleteItem(5, portal.ConfigurationInfo.BusinessObjectInfos(905L), info)))
         Finally
             portal.Application.StartItem = Nothing
             portal.Application.Interactive = False
@@ -76,7 +76,7 @@ Public Class ReportAndWarehouseFindsTests
             Using engine As New ReportEngine(item, ReportGuid, New Long() {})
                 Dim report As New OblaTec.BusinessSuite.Reports.Word.Reports.ReportBase(engine)
                 ' Items 998 and 999 were deleted meanwhile: each is traced and skipped.
-                report.ReplaceBW2PlaceHolders(item, {998L, 999L})
+                Assert.Null(Record.Exception(Sub() report.ReplaceBW2PlaceHolders(item, {998L, 999L})))
                 report.Close(False)
             End Using
         Finally
