@@ -58,7 +58,7 @@ Public Class BusinessSolutionInfo
 		' With no developer list, the current portal user becomes the only developer.
 		' IsSolutionOwner is then true for that user.
 		If m_SolutionDevelopersTable Is Nothing OrElse m_SolutionDevelopersTable.Columns.Count = 0 Then
-			m_SolutionDevelopersTable.Columns.Add("SolutionDeveloper_Guid", DataTypeEnum.tLong)
+			m_SolutionDevelopersTable.Columns.Add("SolutionDeveloper_Guid", DataTypeEnum.tString)
 
 			m_SolutionDevelopersTable.Rows.Add(1)
 			m_SolutionDevelopersTable.CurrentRowIndex = m_SolutionDevelopersTable.RowCount - 1
