@@ -171,7 +171,7 @@ Namespace Infos
                         .m_TriggerStatement = CStr(tb.GetValue(i, "TriggerStatement"))
                         .m_TriggerEverytime = CType(tb.GetValue(i, "TriggerEveryTime"), PropertyInfo.TriggerOccurence)
                     End If
-                    If tb.Columns.Exists("UpdateStatement") Then .m_UniqueStatement = CStr(tb.GetValue(i, "UniqueStatement"))
+                    If tb.Columns.Exists("UniqueStatement") Then .m_UniqueStatement = CStr(tb.GetValue(i, "UniqueStatement"))
                     If tb.Columns.Exists("AutoNumber") Then
                         .m_AutoNumber = CType(tb.GetValue(i, "AutoNumber"), PropertyInfo.AutoNumberType)
                         .m_AutoNumberKey = CStr(tb.GetValue(i, "AutoNumberKey"))
