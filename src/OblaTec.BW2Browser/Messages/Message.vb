@@ -191,7 +191,7 @@ Public MustInherit Class Message
             Array.Copy(responseContent, 5, ld, 0, responseContent.Length - 5)
             responseContent = ld
             Dim length As Int64 = responseContent.Length
-            If (enctype And MessageEncryptionMethod.Kexe) Then
+            If (enctype And (MessageEncryptionMethod.Kexe Or MessageEncryptionMethod.GZip)) Then
                 responseContent = sec.Decrypt(responseContent, secKey)
             End If
         Else
