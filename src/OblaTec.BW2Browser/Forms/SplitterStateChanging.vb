@@ -16,20 +16,20 @@ Public Class SplitterStateChanging
 #End Region
 
 
-    Public Property Position() As OblaTec.BW2Browser.Tools.Table
+    Public Property Position() As Integer
         Get
             Return Me.Argument("Position")
         End Get
-        Set(ByVal Value As OblaTec.BW2Browser.Tools.Table)
+        Set(ByVal Value As Integer)
             Me.Argument("Position") = Value
         End Set
     End Property
 
-    Public Property State() As OblaTec.BW2Browser.Tools.Table
+    Public Property State() As SplitterState
         Get
             Return Me.Argument("State")
         End Get
-        Set(ByVal Value As OblaTec.BW2Browser.Tools.Table)
+        Set(ByVal Value As SplitterState)
             Me.Argument("State") = Value
         End Set
     End Property
