@@ -323,6 +323,8 @@ Namespace PublicObjects
                 Dim stbl As String = m_dpo.GetValue(i, "DataPumpDBSource_Table")
                 Dim action As String = m_dpo.GetValue(i, "DataPumpDBSource_Action")
                 Dim guid As String = m_dpo.GetValue(i, "DataPumpDBSource_BOGuid")
+                ' The handled row leaves the queue in the same transaction as its import.
+                dbs.AddSQL("DELETE TOP (1) FROM tbw2DataPumpDBSourceItems WHERE DataPumpDBSource_Key = @1 AND DataPumpDBSource_Table = @2 AND DataPumpDBSource_Action = @3 AND DataPumpDBSource_BOGuid = @4", key, stbl, action, guid)
 
                 ' Fraction done before this row; row 25 of 100 reports 0.25.
                 SetProgress(i / (m_dpo.RowCount))
