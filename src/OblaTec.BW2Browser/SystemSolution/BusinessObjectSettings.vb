@@ -184,11 +184,9 @@ Public Class BusinessObjectSettings
                             tab.SetValue(i, "Icon", IIf(.IsWarning, "msgbox1", "msgbox4"))
 
                             If Not .IsWarning Then
-                                ' The loop stops at the first error with a positive line, and that
-                                ' error becomes the status message.
+                                ' The first error with a positive line becomes the status message.
                                 If index < 0 Then
                                     index = i
-                                    Exit For
                                 End If
                             End If
                         End If
