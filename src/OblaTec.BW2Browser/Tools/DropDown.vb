@@ -233,12 +233,12 @@ ShowForm:
                   vd.Item(idx - 1).Selected = True
                End If
 
-               ' Scrolling follows the selection by one row at a time. Reaching the last item or
-               ' wrapping to the first resets the scroll position.
+               ' Scrolling follows the selection by one row at a time. Reaching the last item
+               ' scrolls to the end, and wrapping to the first resets the scroll position.
                scrllbr = CType(m_Form.Ctrl, IScrollable)
                If scrllbr.ScrollV.Visible Then
                   If idx = vd.Count - 1 Then
-                     scrllbr.ScrollV.Value = 0
+                     scrllbr.ScrollV.Value = scrllbr.ScrollV.Max
                      GoTo __Exit
                   ElseIf idx + 1 > vd.Count - scrllbr.ScrollV.Max - 1 Then
                      scrllbr.ScrollV.Value += 1
@@ -305,9 +305,9 @@ __Exit:
 
                scrllbr = CType(m_Form.Ctrl, IScrollable)
                If scrllbr.ScrollV.Visible Then
-                  ' Wrapping in either direction scrolls to Max.
+                  ' Wrapping to the last item scrolls to Max, reaching the first item to Min.
                   If idx = vd.Count - 1 OrElse idx = 0 Then
-                     scrllbr.ScrollV.Value = scrllbr.ScrollV.Max
+                     scrllbr.ScrollV.Value = If(idx = 0, scrllbr.ScrollV.Min, scrllbr.ScrollV.Max)
                      GoTo __Exit
                   ElseIf idx - 1 < scrllbr.ScrollV.Max Then
                      scrllbr.ScrollV.Value -= 1
