@@ -235,6 +235,7 @@ Friend Class TableStructure
                     Return False
                 End If
             ElseIf Filters(ColIndex).UseValueFormat AndAlso Columns(ColIndexToCheck).DataType = DataTypeEnum.tDate Then
+                value = Columns(ColIndexToCheck).Storage.Dates(RowIndex)
                 If Not IsDate(value) Then
                     Return False
                 Else

@@ -258,6 +258,7 @@ Namespace Tools
                     If Not hit Then Return False
                 Else
                     If Filters(f).UseValueFormat AndAlso Columns(index).DataType = DataTypeEnum.tDate Then
+                        IntV = Columns(index).Storage.Dates(RowIndex)
                         If Not IsDate(IntV) Then Return False
                         If Not FilterColumn(RowIndex, index, Filters(f).Value, Filters(f).Operator, Filters(f).Complement, Filters(f).UseValueFormat) Then Return False
                     Else
