@@ -2630,8 +2630,9 @@ Public Class ChartControl
 
     ''' <summary>
     ''' Tries the series after the current one, wrapping around, and returns the first whose hit
-    ''' test matches. With no match the loop ends back on the current index, so the selection
-    ''' stays. Example: with 3 series and index 1 selected, it tries 2, 0, then 1.
+    ''' test matches. With no match the loop ends back on the current index, or after the last
+    ''' series when none is selected (-1), so the selection stays. Example: with 3 series and
+    ''' index 1 selected, it tries 2, 0, then 1.
     ''' </summary>
     Private Function GetSelectedSerieIndex(ByVal X As Integer, ByVal Y As Integer) As Integer
         Dim iSerie As Integer
@@ -2650,9 +2651,9 @@ Public Class ChartControl
             If (iResultSerie > -1) Then
                 Return iResultSerie
             End If
-        Loop Until (iSerie = m_SerieSelectedIndex)
+        Loop Until (iSerie = m_SerieSelectedIndex) OrElse (m_SerieSelectedIndex = -1 AndAlso iSerie >= m_Series.Count() - 1)
 
-        Return iSerie
+        Return m_SerieSelectedIndex
     End Function
 
     ''' <summary>
