@@ -123,7 +123,7 @@ namespace Nortavex.Workflows.Business.CustomerService
 
                 GenerateEmailActivity(context, autoDbs, caseObject, emailTo, templateId);
 
-                // Setting autoDbs to null after executing stops the finally block from executing
+                // Setting autoDbs to null after executing stops the finally block from disposing
                 // it a second time.
                 if (autoExecuteDBScript)
                 {
@@ -139,11 +139,10 @@ namespace Nortavex.Workflows.Business.CustomerService
             }
             finally
             {
-                // Reached only when something threw before the normal execute. The script is still
-                // executed, with whatever it holds at that point.
+                // Reached only when something threw before the normal execute. The script is
+                // disposed unexecuted, so nothing it holds is committed.
                 if(autoExecuteDBScript && autoDbs != null)
                 {
-                    autoDbs.Execute();
                     autoDbs.Dispose();
                     autoDbs = null;
                 }
