@@ -86,8 +86,7 @@ namespace Nortavex.Business.Common
             }
 
             long originalPrivatePersonnelId = 0;
-            // This reads the same field as above, so the Original_ value is never consulted here.
-            e.TryGetValueAsInt64("Activity_Private_Dimension_ID", ref originalPrivatePersonnelId);
+            e.TryGetValueAsInt64("Original_Activity_Private_Dimension_ID", ref originalPrivatePersonnelId);
 
             return privatePersonnelId == Constants.Common.Dimensions.SecurityPublic.Id
                 || originalPrivatePersonnelId == Constants.Common.Dimensions.SecurityPublic.Id;
